@@ -1,0 +1,5 @@
+Public Enum wfEnumEventLogEntryTypes
+    wfError = 1
+    wfWarning = 2
+    wfInformation = 4
+End Enum

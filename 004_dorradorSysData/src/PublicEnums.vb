@@ -1,0 +1,87 @@
+Public Class PublicEnums
+#Region "Datenbankenumerationen"
+    ''' <summary>
+    ''' Only MSSQL is defined.
+    ''' </summary>
+    Enum wfEnumDataSourceTypes
+        wfDataSourceTypeMSSQL = 0
+    End Enum
+    Enum wfEnumDataSourceVersions
+        wfDataSourceVersionMSSQL70 = 70 'ohne Support
+    End Enum
+    ''' <summary>
+    ''' Numbering starts at 1. RecordID defaults to wfDataSourceData; the cache setting is read from
+    ''' wfDataSourceGlobal.
+    ''' </summary>
+    Enum wfEnumDataSources
+        wfDataSourceSystem = 1
+        wfDataSourceData = 2
+        wfDataSourceGlobal = 3
+        wfDataSourceDocuments = 4
+        wfDataSourceExternal1 = 5
+        wfDataSourceExternal2 = 6
+        wfDataSourceExternal3 = 7
+    End Enum
+#End Region
+    Enum wfEnumLogEventCategories
+        wfLogEventUnknown = 0
+
+        wfLogEventSystem = 1
+        wfLogEventBaseData = 2
+
+        wfLogEventSales = 3
+        wfLogEventPurchase = 4
+        wfLogEventReporting = 5
+        wfLogEventStock = 6
+        wfLogEventCMS = 7
+        wfLogEventCRM = 8
+        wfLogEventB2B = 9
+
+        wfLogEventERPFrontend = 10
+        wfLogEventPrint = 11
+    End Enum
+
+    Enum wfEnumErrorTypes
+        ''' <summary>
+        ''' 0 stands for all error types rather than one type.
+        ''' </summary>
+        wfErrorTypeAll = 0
+        wfErrorTypeError = 1
+        wfErrorTypeWarning = 2
+        wfErrorTypeDebug = 3
+    End Enum
+
+#Region "ClientInfo"
+
+    Enum wfEnumClientInfoStatus
+        wfClientInfoStatusEmpty = 0
+        wfClientInfoStatusCreated = 1
+        wfClientInfoStatusConnected = 2
+        wfClientInfoStatusRunning = 3
+    End Enum
+
+    ''' <summary>
+    ''' The three connection entries use the same numbers as System, Data and Global in
+    ''' wfEnumDataSources.
+    ''' </summary>
+    Enum wfEnumClientInfo
+        wfClientInfoConnSystem = 1
+        wfClientInfoConnData = 2
+        wfClientInfoConnGlobal = 3
+        wfClientInfoDivisionNr = 4
+        wfClientInfoBookingDate = 5
+        wfClientInfoFinancialPeriod = 6
+        wfClientInfoUser = 7
+        wfClientInfoLanguage = 8
+        wfClientInfoStatus = 9
+        wfClientInfoDataSourceType = 10 'UI-Parameterspeicher
+        wfClientInfoDataSourceVersion = 11 'UI-Parameterspeicher
+        wfClientInfoCommonPermissions = 12
+        wfClientInfoEditionFlags = 13
+    End Enum
+
+
+#End Region
+
+
+End Class

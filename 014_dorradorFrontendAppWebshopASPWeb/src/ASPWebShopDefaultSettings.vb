@@ -1,0 +1,7 @@
+'
+' Webshop-Modul - Default Settings
+'
+
+Public Class ASPWebshopDefaultSettings
+
+End Class

@@ -1,0 +1,12 @@
+using System.Collections.Generic;
+
+namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
+{
+    /// <summary>
+    /// Public field, so it is null unless set.
+    /// </summary>
+    public class ResponseProductStates : SoapAPIResponse
+    {
+        public List<ProductState> ProductStates;
+    }
+}

@@ -1,0 +1,2392 @@
+using System;
+using System.Collections.Generic;
+using System.Collections;
+using System.Linq;
+using System.Text;
+using System.Linq.Expressions;
+using dorrador.Sys.Data;
+using dorrador.Sys.Main;
+using dorrador.Sys.Permissions;
+using dorrador.Sys.Tools;
+using dorrador.Sys.Xml;
+using dorrador.FrontendSystem.Calendar;
+using dorrador.Sys.Document;
+using System.Web.UI;
+using System.Globalization;
+using System.Collections.Concurrent;
+using System.Drawing;
+
+namespace dorrador.FrontendApp.AspScheduler
+{
+  public class SchedulerTools
+  {
+    /// <summary>
+    /// Joins strings with sDelimiter after replacing that delimiter inside each item, so items
+    /// cannot split later. Example: ["a,b", "c"] with "," and ";" gives "a;b,c". An empty list
+    /// gives "".
+    /// </summary>
+    public static string gsBuildDelimiterSperatedString(
+      List<string> lstResultStrings,
+      string sDelimiter,
+      string sDelimiterReplaceString)
+    {
+      string sResult = "";
+      if (lstResultStrings.Count > 0)
+      {
+        sResult = lstResultStrings[0].Replace(sDelimiter, sDelimiterReplaceString);
+        int num = lstResultStrings.Count - 1;
+        for (int index = 1; index <= num; ++index)
+          sResult = sResult + sDelimiter + lstResultStrings[index].Replace(sDelimiter, sDelimiterReplaceString);
+      }
+      return sResult;
+    }
+
+    /// <summary>
+    /// Flags appointments whose due date falls on a later calendar day than the start, and keeps
+    /// the due date for display.
+    /// </summary>
+    public static void mMarkMultiDayAppoinments(List<Appointment> lstAppts)
+    {
+      foreach (Appointment appointment in lstAppts)
+      {
+        if (appointment.taskDate.Date < appointment.taskDueDate.Date)
+        {
+          appointment.isMultiDay = true;
+          appointment.multiDayapptEndDate = appointment.taskDueDate;
+        }
+      }
+    }
+
+    /// <summary>
+    /// Replaces each multi-day appointment that was created by another user with one clone per
+    /// calendar day. The first clone ends at 23:59:59 on the start day. The last clone starts at
+    /// 00:00:01 on the due day. Full days in between get their own clones. The pieces are added to
+    /// the list and the source appointment is removed, so callers see only the per-day parts.
+    /// </summary>
+    public static void mConvertSingleToMultiDayAppt(
+      ClientInfo oClientInfo,
+      List<Appointment> lstAppointments,
+      string sScale,
+      int lDivWidth,
+      int lDivHeight,
+      string sBrowserName,
+      DateTime oMinDay,
+      DateTime oMaxDay)
+    {
+      List<Appointment> lstSplitAppointments = new List<Appointment>();
+      int num = lstAppointments.Count - 1;
+      for (int index = 0; index <= num; ++index)
+      {
+        Appointment appointment = lstAppointments[index];
+        // Only appointments of other users are split. The day check compares day-of-month numbers
+        // from both the task dates and the allocation dates, so both must fall on different day
+        // numbers.
+        bool bSplit = appointment.creatorName != oClientInfo.oClientProperties.sCurrentUser
+          && appointment.taskDueDate.Day > appointment.taskDate.Day
+          && appointment.allocTo.Day != appointment.allocFrom.Day;
+        if (!bSplit)
+          continue;
+        Appointment appointmentStart = (Appointment) appointment.Clone();
+        // Clamping the start piece to 23:59:59 keeps it inside its own day column. The next piece
+        // then starts on the following day.
+        appointmentStart.taskDueDate = new DateTime(appointment.taskDate.Year, appointment.taskDate.Month, appointment.taskDate.Day, 23, 59, 59);
+        lstSplitAppointments.Add(appointmentStart);
+        Appointment appointmentEnd = (Appointment) appointment.Clone();
+        // The end piece starts one second after midnight. A piece starting exactly at 00:00:00
+        // would be treated as all-day by mbIsAllOrMultiDay if it also ended at 23:59:59.
+        appointmentEnd.taskDate = new DateTime(appointment.taskDueDate.Year, appointment.taskDueDate.Month, appointment.taskDueDate.Day, 0, 0, 1);
+        lstSplitAppointments.Add(appointmentEnd);
+        if ((appointment.taskDueDate - appointment.taskDate).TotalDays >= 1.0)
+        {
+          // The middle days start at 00:00:01 on the day after the start. Example: start on day 10
+          // and due on day 13 gives middle pieces for days 11 and 12.
+          DateTime dtDay = new DateTime(appointment.taskDate.Year, appointment.taskDate.Month, appointment.taskDate.Day, 0, 0, 1).AddDays(1.0);
+          while (dtDay.Day < appointment.taskDueDate.Day)
+          {
+            Appointment appointmentDay = (Appointment) appointment.Clone();
+            appointmentDay.taskDate = dtDay;
+            appointmentDay.taskDueDate = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, 23, 59, 59);
+            lstSplitAppointments.Add(appointmentDay);
+            dtDay = dtDay.AddDays(1.0);
+          }
+        }
+        // IndexOf on the literal finds sScale as a substring, so "month", "planning", "month
+        // planning" and an empty scale all skip the pixel layout. Any other scale gets its
+        // positions computed here.
+        if ("month planning".IndexOf(sScale) == -1)
+        {
+          SchedulerTools.gAdjustAppointmentProps(lstSplitAppointments, sScale, lDivWidth, lDivHeight, sBrowserName);
+          for (int index1 = lstSplitAppointments.Count - 1; index1 >= 0; --index1)
+          {
+            if (lstSplitAppointments[index1].taskDate.Day < oMinDay.Day && lstSplitAppointments[index1].taskDate.Day > oMaxDay.Day)
+              lstSplitAppointments.RemoveAt(index1);
+          }
+        }
+        // In the day view only the pieces whose day number equals oMaxDay survive, so one visible
+        // day gets exactly one piece.
+        if (sScale == "day")
+        {
+          for (int index2 = lstSplitAppointments.Count - 1; index2 >= 0; --index2)
+          {
+            if (lstSplitAppointments[index2].taskDate.Day != oMaxDay.Day)
+              lstSplitAppointments.RemoveAt(index2);
+          }
+        }
+        lstAppointments.AddRange(lstSplitAppointments);
+        lstAppointments.Remove(lstAppointments[index]);
+      }
+    }
+
+    /// <summary>
+    /// Returns the last Monday of the given month. It starts at the month's final day and steps
+    /// back until it reaches a Monday. Example: if the month ends on a Wednesday, it steps back two
+    /// days. December rolls over to January 1 of the next year before subtracting one day.
+    /// </summary>
+    public static DateTime gGetLastMonday(int lYear, int lMonth)
+    {
+      DateTime dateTime = lMonth >= 12 ? new DateTime(lYear + 1, 1, 1) : new DateTime(lYear, lMonth + 1, 1);
+      dateTime = dateTime.AddDays(-1.0);
+      while (dateTime.DayOfWeek != DayOfWeek.Monday)
+        dateTime = dateTime.AddDays(-1.0);
+      return dateTime;
+    }
+
+    /// <summary>
+    /// Loads the resource allocations that overlap the given range, joined to their tasks.
+    /// sDayStart and sDayEnd are inserted into the SQL text as they are, so they must already be
+    /// SQL date literals. The query has three shapes: one resource; several resources without the
+    /// current user; and several resources including the current user.
+    /// </summary>
+    public static Recordset gGetResourceAllocations(
+      ClientInfo oClientInfo,
+      string sDayStart,
+      string sDayEnd,
+      string sResourceID)
+    {
+            int num1 = mlGetResourceIDOfCurrentUser(oClientInfo);
+            // An empty selection falls back to the current user's resource. If the user has no
+            // resource, that is 0.
+            if (string.IsNullOrEmpty(sResourceID))
+                sResourceID = num1.ToString();
+            // Each comma-separated id is forced through glCInt, so only integers reach the IN list
+            // below. Example: "3, 7" becomes "3,7".
+            sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt((object) id)));
+            List<string> source = ((IEnumerable<string>)sResourceID.Split(',')).ToList<string>();
+      bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.Auto);
+      StringBuilder stringBuilder1 = new StringBuilder();
+      // There are three overlap cases: the allocation starts inside the range, ends inside it, or
+      // spans it completely.
+      string str1 = string.Format("((AllocFrom BETWEEN {0} AND {1}) OR (AllocTo BETWEEN {0} AND {1}) OR (AllocFrom < {0} AND AllocTo > {1}))", (object) sDayStart, (object) sDayEnd);
+      // Without the "Plannings" event enabled, allocations with no linked task are filtered out.
+      if (!flag)
+        str1 = str1 + " AND TaskID IS NOT NULL";
+      // "1 = 2" keeps the query valid but returns no rows for users without read permission on
+      // tasks.
+      if (!SchedulerPermissions.gbTaskPermissionRead(oClientInfo))
+        str1 += " AND 1 = 2";
+      string str2 = "TaskID,TaskType,TaskDesc,AllocDesc,TaskDueDate,TaskDate,TaskTimeFrom,TaskTimeTo,AllocFrom,AllocTo,IsPrivate,Remind,AppointmentTypeID,CreatorName";
+      if (source.Count == 1)
+      {
+        stringBuilder1.Append("SELECT ");
+        stringBuilder1.Append(str2);
+        stringBuilder1.Append(",AllocationID,ResourceID,TaskText");
+        stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID=");
+        stringBuilder1.Append(DataTypeFunctions.glCInt((object) source[0]));
+        stringBuilder1.Append(" AND ");
+        stringBuilder1.Append(str1);
+        stringBuilder1.Append(" ORDER BY AllocFrom,TaskID");
+      }
+      else if (!source.Contains(num1.ToString()))
+      {
+        stringBuilder1.Append("SELECT ");
+        stringBuilder1.Append(str2);
+        stringBuilder1.Append(",MAX(AllocationID) AS AllocationID,MAX(ResourceID) AS ResourceID,CAST(TaskText AS nvarchar(MAX)) AS TaskText");
+                stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID IN (");
+                stringBuilder1.Append(sResourceID);
+                stringBuilder1.Append(") AND ");
+        stringBuilder1.Append(str1);
+        stringBuilder1.Append(" GROUP BY ");
+        stringBuilder1.Append(str2);
+        stringBuilder1.Append(",CAST(TaskText AS nvarchar(MAX))");
+        stringBuilder1.Append(" ORDER BY AllocFrom, MAX(ResourceID),TaskID");
+      }
+      else
+      {
+        // The current user's own rows come first unaggregated. Tasks the current user is also
+        // allocated to are excluded from the grouped part by NOT EXISTS, so each task appears
+        // once, and preferably as the user's own allocation.
+        stringBuilder1.Append("SELECT * FROM (");
+        stringBuilder1.Append("SELECT ");
+        stringBuilder1.Append(str2);
+        stringBuilder1.Append(",AllocationID,ResourceID,TaskText");
+        stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID=");
+        stringBuilder1.Append((object) num1);
+        stringBuilder1.Append(" AND ");
+        stringBuilder1.Append(str1);
+        stringBuilder1.Append(" UNION ALL ");
+        stringBuilder1.Append("SELECT ");
+        stringBuilder1.Append(str2);
+        stringBuilder1.Append(",MAX(AllocationID) AS AllocationID,MAX(ResourceID) AS ResourceID,CAST(TaskText AS nvarchar(MAX)) AS TaskText");
+                stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ");
+                stringBuilder1.Append("ResourceID IN (" + sResourceID + ")");
+        stringBuilder1.Append(" AND ");
+        stringBuilder1.Append(str1);
+        stringBuilder1.Append(" AND NOT EXISTS (SELECT 1 FROM tdResourceAllocation a2 WHERE ResourceID=" + num1.ToString());
+        stringBuilder1.Append(" AND a.AllocationPlanID=a2.AllocationPlanID AND " + str1 + ")");
+        stringBuilder1.Append(" GROUP BY ");
+        stringBuilder1.Append(str2);
+        stringBuilder1.Append(",CAST(TaskText AS nvarchar(MAX))");
+        stringBuilder1.Append(") t ");
+                // Sorting the current user's ResourceID as 0 puts the user's rows first among
+                // allocations with the same start.
+                stringBuilder1.Append(" ORDER BY AllocFrom,(case when ResourceID=" + num1.ToString() + " then 0 else ResourceID end),TaskID");
+      }
+      return DataMethods.grsGetDBRecordsetDirect(oClientInfo, stringBuilder1.ToString());
+    }
+
+    /// <summary>
+    /// Planning-view variant. It returns one row per allocation, with no grouping, so every
+    /// resource gets its own bar. It uses a single overlap test: the allocation ends on or after
+    /// the start and starts on or before the end.
+    /// </summary>
+    public static Recordset gGetResourceAllocationsPlanning(
+      ClientInfo oClientInfo,
+      string sDayStart,
+      string sDayEnd,
+      string sResourceID)
+    {
+      int num1 = mlGetResourceIDOfCurrentUser(oClientInfo);
+      if (string.IsNullOrWhiteSpace(sResourceID))
+        sResourceID = num1.ToString();
+      sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt((object) id)));
+      bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.Auto);
+      StringBuilder stringBuilder1 = new StringBuilder();
+      string str1 = string.Format("AllocTo >= {0} AND AllocFrom <= {1}", (object) sDayStart, (object) sDayEnd);
+      if (!flag)
+        str1 = str1 + " AND TaskID IS NOT NULL";
+      if (!SchedulerPermissions.gbTaskPermissionRead(oClientInfo))
+        str1 += " AND 1 = 2";
+      string str2 = "TaskID,TaskType,TaskDesc,AllocDesc,TaskDueDate,TaskDate,TaskTimeFrom,TaskTimeTo,AllocFrom,AllocTo,IsPrivate,Remind,AppointmentTypeID,CreatorName,AllocationID,ResourceID,TaskText";
+      stringBuilder1.Append("SELECT ");
+      stringBuilder1.Append(str2);
+      stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID IN (");
+      stringBuilder1.Append(sResourceID);
+      stringBuilder1.Append(") AND ");
+      stringBuilder1.Append(str1);
+      stringBuilder1.Append(" ORDER BY AllocationID");
+      return DataMethods.grsGetDBRecordsetDirect(oClientInfo, stringBuilder1.ToString());
+    }
+
+        /// <summary>
+        /// Planning-day variant. The range is the user's planning hours on dtDay, from
+        /// CalendarPlanningViewStartHour (default 8) to CalendarPlanningViewEndHour (default 17).
+        /// </summary>
+        public static Recordset gGetResourceAllocationsPlanningDay(
+      ClientInfo oClientInfo,
+      DateTime dtDay,
+      string sResourceID)
+        {
+            StringBuilder stringBuilder1 = new StringBuilder();
+            string str;
+            string str1;
+            DateTime dt;
+            DateTime dt2;
+            int startHour;
+            int endHour;
+            int resourceIDCurrentUser = mlGetResourceIDOfCurrentUser(oClientInfo);
+            if (string.IsNullOrWhiteSpace(sResourceID))
+                sResourceID = resourceIDCurrentUser.ToString();
+            sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt((object) id)));
+            bool isPermanentCrmEvent = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.Auto);
+            startHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
+            endHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
+            dt = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, startHour, 0, 0);
+            // An end hour of 24 or more cannot be built as a DateTime hour, so it becomes midnight
+            // of the next day.
+            if (endHour < 24)
+                dt2 = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, endHour, 0, 0);
+            else
+                dt2 = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, 0, 0, 0).AddDays(1);
+            // Strict comparisons here exclude allocations that only touch the window edge.
+            // Example: one ending exactly at 08:00 does not show in a view starting at 8.
+            str = string.Format("AllocTo > {0} AND AllocFrom < {1}", (object)Extensions.gs2Sql(dt, true), (object)Extensions.gs2Sql(dt2, true));
+            if (!isPermanentCrmEvent)
+                str = str + " AND TaskID IS NOT NULL";
+            if (!SchedulerPermissions.gbTaskPermissionRead(oClientInfo))
+                str += " AND 1 = 2";
+            str1 = "TaskID,TaskType,TaskDesc,AllocDesc,TaskDueDate,TaskDate,TaskTimeFrom,TaskTimeTo,AllocFrom,AllocTo,IsPrivate,Remind,AppointmentTypeID,CreatorName,AllocationID,ResourceID,TaskText";
+            stringBuilder1.Append("SELECT ");
+            stringBuilder1.Append(str1);
+            stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID IN (");
+            stringBuilder1.Append(sResourceID);
+            stringBuilder1.Append(") AND ");
+            stringBuilder1.Append(str);
+            stringBuilder1.Append(" ORDER BY AllocationID");
+            return DataMethods.grsGetDBRecordsetDirect(oClientInfo, stringBuilder1.ToString());
+        }
+
+        /// <summary>
+        /// Builds a property bag of EventName -&gt; ShowInCalendar for the current user.
+        /// </summary>
+        public static DynamicObject GetUserResourceAllocationEvents(ClientInfo oClientInfo)
+    {
+      DynamicObject result = new DynamicObject();
+      QueryParams oParams = new QueryParams("UserName", (object) oClientInfo.oClientProperties.sCurrentUser);
+      Recordset recordset = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "EventName,ShowInCalendar", "tsUserResourceAllocationEvents", "UserType=0 AND UserName=@UserName", oParams, "", "", PublicEnums.wfEnumDataSources.Auto);
+      while (!recordset.EOF)
+      {
+                result.set_Prop(recordset[0].sValue, (object)recordset[1].lValue);
+        recordset.MoveNext();
+      }
+      // When no "Tasks" row exists, the value is derived from the NoTasksInCalendarDay preference
+      // and inverted. An absent preference reads as false and so shows tasks.
+      if (!result.bPropExists("Tasks"))
+      {
+                result.set_Prop("Tasks", (object)!DataMethods.gbGetDBValue(oClientInfo, "PrefValue", "tsUserPreferences", "Preference='NoTasksInCalendarDay' AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.Auto));
+      }
+      return result;
+    }
+
+    /// <summary>
+    /// Loads open tasks (TaskDone='0') of the current user due in the range that are not tied to a
+    /// resource planning. The before event may rewrite the WHERE clause through the "Clause"
+    /// property. The after event receives the recordset as "rs".
+    /// </summary>
+    public static Recordset gGetTasksByDate(
+      ClientInfo oClientInfo,
+      string sDayStart,
+      string sDayEnd)
+    {
+      string str1 = string.Format("UserName={0} AND (TaskDueDate BETWEEN {1} AND {2} AND (ResourcePlanningID IS NULL OR ResourcePlanningID=0) AND TaskDone='0')", (object) DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), (object) sDayStart, (object) sDayEnd);
+      DynamicObject oParams = new DynamicObject();
+      oParams.set_Prop("DayStart", (object) sDayStart);
+      oParams.set_Prop("DayEnd", (object) sDayEnd);
+      oParams.set_Prop("Clause", (object) str1);
+      SysEvents.gbRaiseBeforeEventObject(oClientInfo, "AspSchedulerTools", "GetTasksByDate", "", (object) oParams);
+      // The clause read back here is what gets executed, not str1.
+      string str2 = oParams.get_sProp("Clause", "");
+      Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tsTasks WHERE " + str2);
+      oParams.set_Prop("rs", (object) recordset);
+      SysEvents.gbRaiseAfterEventObject(oClientInfo, "AspSchedulerTools", "GetTasksByDate", "", (object) oParams);
+      return recordset;
+    }
+
+    public static Recordset gGetCrmEventsByDate(
+      ClientInfo oClientInfo,
+      string sDayStart,
+      string sDayEnd)
+    {
+      // Uses the same three-case overlap test as gGetResourceAllocations, applied to trade-fair
+      // events.
+      string str = string.Format("((CRMEventDate BETWEEN {0} AND {1}) OR (CRMEventDateTo BETWEEN {0} AND {1}) OR (CRMEventDate < {0} AND CRMEventDateTo > {1}))", (object) sDayStart, (object) sDayEnd);
+      return DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tdCRMEvents WHERE " + str);
+    }
+
+    /// <summary>
+    /// Returns birthdays that fall within the range, whatever the birth year. sTable selects
+    /// between contacts and employees. Keys run 0,1,2... in query order. Value[0] is the birth date
+    /// as a short date and Value[1] is the display label.
+    /// </summary>
+    public static Dictionary<int, List<string>> gGetBirthdaysByDate(
+      ClientInfo oClientInfo,
+      string sDateStart,
+      string sDateEnd,
+      string sTable)
+    {
+      string str1 = "DECLARE @StartDate datetime, @EndDate datetime ";
+      string str2 = str1 + string.Format("SET @StartDate = {0} SET @EndDate = {1} ", (object) sDateStart, (object) sDateEnd);
+      bool flag = sTable == "tdContacts";
+      // DATEADD(year, DATEDIFF(...)) moves each birth date into the year of @StartDate, and the
+      // second test moves it into the year of @EndDate. This way a range crossing the year end
+      // still matches January birthdays. Example: a range from late December to early January
+      // matches a birth date on 2 January through the end-year test.
+      if (flag)
+        str2 += string.Format("SELECT tdContacts.LastName, tdContacts.FirstName, {0}.BirthDate FROM tdAddresses JOIN {0} ON tdAddresses.AddressID = {0}.AddressID WHERE (DATEADD(year, DATEDIFF(year, {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate OR DATEADD(year, DATEDIFF(year,  {0}.BirthDate, @EndDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate) AND tdContacts.InActive = 0 ORDER BY CASE WHEN DATEADD(YEAR, DATEDIFF(YEAR,  {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate THEN 1 ELSE 2 END, DATEPART(month, {0}.BirthDate), DATEPART(day, {0}.BirthDate)", (object) sTable);
+      else
+        str2 += string.Format("SELECT tdAddresses.Name2, tdAddresses.Name1, {0}.BirthDate FROM tdAddresses JOIN {0} ON tdAddresses.AddressID = {0}.AddressID WHERE (DATEADD(year, DATEDIFF(year, {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate OR DATEADD(year, DATEDIFF(year,  {0}.BirthDate, @EndDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate) AND tdEmployees.IsDisabled = 0 ORDER BY CASE WHEN DATEADD(YEAR, DATEDIFF(YEAR,  {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate THEN 1 ELSE 2 END, DATEPART(month, {0}.BirthDate), DATEPART(day, {0}.BirthDate)", (object) sTable);
+      Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, str2);
+      int Key = 0;
+      Dictionary<int, List<string>> dictionary = new Dictionary<int, List<string>>();
+      // Without the DSGVO_Birthday permission the result is always empty, even though the query
+      // has already run.
+      if (!Permissions.gbCheckTaskPermission(oClientInfo, "DSGVO_Birthday", ""))
+                return dictionary;
+      while (!recordset.EOF)
+      {
+        List<string> stringList = new List<string>();
+        stringList.Add(recordset["BirthDate"].dtValue.ToShortDateString());
+        // Contacts are labelled "FirstName LastName (ASP)" and employees "Name2 Name1 (MA)", with
+        // the suffix translated.
+        stringList.Add(string.Format("{0} {1} ({2})", (object)(flag ? recordset["FirstName"].sValue : recordset["Name2"].sValue), (object)(flag ? recordset["LastName"].sValue : recordset["Name1"].sValue), (object)(flag ? Dictionary.gsTranslate(oClientInfo, "ASP") : Dictionary.gsTranslate(oClientInfo, "MA"))));
+        dictionary.Add(Key, stringList);
+        ++Key;
+        recordset.MoveNext();
+      }
+      return dictionary;
+    }
+
+    /// <summary>
+    /// Returns a copy of rsCrmEvents that keeps only the events covering oDate. Copying leaves the
+    /// caller's recordset untouched, so it can be filtered again for the next day.
+    /// </summary>
+    public static Recordset gGetCrmEventsByDay(
+      ClientInfo oClientInfo,
+      Recordset rsCrmEvents,
+      DateTime oDate)
+    {
+      Recordset recordset = DataTools.grsCopyRecordset(rsCrmEvents);
+      recordset.MoveFirst();
+      while (!recordset.EOF)
+      {
+        // Both ends are reduced to their date part through ToShortDateString, so the event's times
+        // do not matter. oDate is compared with its time included, so it should be a midnight
+        // value.
+        if (oDate >= DataTypeFunctions.gdtCDate((object)recordset["CRMEventDate"].dtValue.ToShortDateString()) && oDate <= DataTypeFunctions.gdtCDate((object)recordset["CRMEventDateTo"].dtValue.ToShortDateString()))
+          recordset.MoveNext();
+        else
+          recordset.Delete();
+      }
+      recordset.MoveFirst();
+      return recordset;
+    }
+
+    /// <summary>
+    /// True for an appointment spanning several calendar days, or for an all-day one. All-day means
+    /// the same day from 00:00 to 23:59:59, which is 86399 seconds after midnight. A start of
+    /// DateTime.MinValue never counts as multi-day.
+    /// </summary>
+    private static bool mbIsAllOrMultiDay(
+      ClientInfo oClientInfo,
+      DateTime dtTaskDate,
+      DateTime dtTaskDueDate)
+    {
+      return dtTaskDate > DateTime.MinValue && dtTaskDate.Date < dtTaskDueDate.Date || dtTaskDate.Date == dtTaskDueDate.Date && dtTaskDate.TimeOfDay.TotalMinutes == 0.0 && dtTaskDueDate.TimeOfDay.TotalSeconds == 86399.0;
+    }
+
+    /// <summary>
+    /// Removes events from the allocations in place and returns the same recordset. Rows of
+    /// TaskType "5" are always removed. All-day or multi-day rows are removed too when
+    /// CalendarAllDayAppointmentsAsEvents is -1.
+    /// </summary>
+    public static Recordset gGetApptsByResourceAllocs(
+      ClientInfo oClientInfo,
+      Recordset rsResourceAllocs)
+    {
+      bool allDayAppsAsEvents = User.glGetUserPreference(oClientInfo, "CalendarAllDayAppointmentsAsEvents", false, false, 0) == -1;
+      while (!rsResourceAllocs.EOF)
+      {
+        bool allOrMultiDay = allDayAppsAsEvents && SchedulerTools.mbIsAllOrMultiDay(oClientInfo, rsResourceAllocs["taskDate"].dtValue, rsResourceAllocs["taskDueDate"].dtValue);
+        // The non-short-circuit | is harmless here because both operands are plain bools.
+        if (rsResourceAllocs["TaskType"].sValue == "5" | allOrMultiDay)
+          rsResourceAllocs.Delete();
+        else
+          rsResourceAllocs.MoveNext();
+        // The EOF check after Delete stops the loop when the last row was removed.
+        if (rsResourceAllocs.EOF)
+          break;
+      }
+      return rsResourceAllocs;
+    }
+
+    /// <summary>
+    /// Removes the appointments from the allocations in place, keeping only the rows
+    /// gGetApptsByResourceAllocs removes. TaskType "5" always stays. All-day or multi-day rows stay
+    /// only with the user preference set.
+    /// </summary>
+    public static Recordset gGetEventsByResourceAllocs(
+      ClientInfo oClientInfo,
+      Recordset rsResourceAllocs)
+    {
+            bool allDayAppsAsEvents = User.glGetUserPreference(oClientInfo, "CalendarAllDayAppointmentsAsEvents", false, false, 0) == -1;
+            while (!rsResourceAllocs.EOF)
+      {
+        bool allOrMultiDay = SchedulerTools.mbIsAllOrMultiDay(oClientInfo, rsResourceAllocs["taskDate"].dtValue, rsResourceAllocs["taskDueDate"].dtValue);
+        if (rsResourceAllocs["TaskType"].sValue != "5" && !(allDayAppsAsEvents & allOrMultiDay))
+          rsResourceAllocs.Delete();
+        else
+          rsResourceAllocs.MoveNext();
+        if (rsResourceAllocs.EOF)
+          break;
+      }
+      return rsResourceAllocs;
+    }
+
+    /// <summary>
+    /// Wraps every row of rs in an Appointment, with no pixel layout. The recordset is rewound
+    /// first, so the cursor position on entry does not matter.
+    /// </summary>
+    public static List<Appointment> gBuildAppointmentObjectsForMonthView(
+      ClientInfo oClientInfo,
+      Recordset rs)
+    {
+      rs.MoveFirst();
+      int resourceIdOfCurrentUser = mlGetResourceIDOfCurrentUser(oClientInfo);
+      List<Appointment> appointmentObjectsForMonthView = new List<Appointment>();
+      while (!rs.EOF)
+      {
+        appointmentObjectsForMonthView.Add(new Appointment(oClientInfo, rs, resourceIdOfCurrentUser));
+        rs.MoveNext();
+      }
+      return appointmentObjectsForMonthView;
+    }
+
+    /// <summary>
+    /// Creates one Appointment per event per calendar cell it covers. Example: an event from Monday
+    /// to Wednesday yields three objects. Each dicDaysInMonth entry's Value[0] is the cell's date.
+    /// </summary>
+    public static List<Appointment> gBuildCrmEventApptsObjForMonthView(
+      ClientInfo oClientInfo,
+      Recordset rs,
+      Dictionary<int, List<DateTime>> dicDaysInMonth)
+    {
+      List<Appointment> appointmentList = new List<Appointment>();
+      rs.MoveFirst();
+      while (!rs.EOF)
+      {
+        int num = 0;
+        foreach (KeyValuePair<int, List<DateTime>> keyValuePair in dicDaysInMonth)
+        {
+          if (keyValuePair.Value[0] >= DateTime.Parse(rs["CRMEventDate"].dtValue.ToShortDateString()) && keyValuePair.Value[0] <= DateTime.Parse(rs["CRMEventDateTo"].dtValue.ToShortDateString()))
+          {
+            Appointment appointment = new Appointment();
+            appointment.taskID = rs["CRMEventID"].lValue;
+            appointment.creatorName = rs["CRMEventManager"].sValue;
+            appointment.taskDate = DateTime.Parse(keyValuePair.Value[0].ToString());
+            appointment.taskDescription = rs["CRMEventName"].sValue;
+            appointment.isCrmEvent = true;
+            appointment.location = rs["CRMEventCity"].sValue;
+            appointmentList.Add(appointment);
+          }
+          ++num;
+        }
+        rs.MoveNext();
+      }
+      return appointmentList;
+    }
+
+    /// <summary>
+    /// Turns allocation rows into positioned Appointment objects for the given view. lDivHeight is
+    /// the pixel height of a full 24-hour day, and lDivWidth is the width of the calendar area.
+    /// </summary>
+    public static List<Appointment> gBuildAppointmentObjects(
+      ClientInfo oClientInfo,
+      Recordset rs,
+      int lDivHeight,
+      int lDivWidth,
+      string sViewScale,
+      string sBrowserName = "")
+    {
+      // 60 is the width in pixels of the time column to the left of the day columns.
+      int num1 = 60;
+      int num2 = 0;
+      // Extra top offset in the work week for the "msie" browser name.
+      int num3 = 3;
+      rs.MoveFirst();
+      List<Appointment> appointmentObjects = new List<Appointment>();
+      int num4 = SchedulerTools.mlGetResourceIDOfCurrentUser(oClientInfo);
+      int num5 = 0;
+      // The default hour span is 0 to 24. The planningDay view narrows it to the user's planning
+      // hours.
+      int b = 24;
+      int num6 = lDivWidth;
+      int num7 = SchedulerTools.glGetPlanningViewResourceHeight(oClientInfo);
+      int num8;
+      switch (sViewScale)
+      {
+        case "planning":
+          num1 = 59;
+          // Each planning day column is rounded down to a multiple of 8. Example: width 1000 gives
+          // (1000 - 59) / 7 = 134, and 134 - 134 % 8 = 128.
+          num6 = (lDivWidth - num1) / 7;
+          num6 = num6 - num6 % 8;
+          break;
+        case "planningDay":
+          num5 = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
+          b = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
+          num6 = lDivWidth - num1 - 22;
+          break;
+      }
+      // num10 is the pixel width of three hours and num11 the width of one hour. The hour span
+      // must be at least 3. Otherwise num9 / 3 is 0 and the division throws DivideByZeroException.
+      // Example: the full span 24 with a 128 px column gives num10 = 16.
+      int num9 = b - num5;
+      int num10 = num6 / (num9 / 3);
+      int num11 = num6 / num9;
+      while (!rs.EOF)
+      {
+        Appointment appointment1 = new Appointment(oClientInfo, rs, num4);
+        int num12 = appointment1.allocFrom.Hour * 60 + appointment1.allocFrom.Minute;
+        int num13 = appointment1.allocTo.Hour * 60 + appointment1.allocTo.Minute;
+        // Pixels per minute. Example: a 1200 px day gives about 0.833, so 09:30 (570 min) maps to
+        // a top of 475 px.
+        double num14 = (double) lDivHeight / 1440.0;
+        // Sunday becomes 7 so that Monday..Sunday map to columns 1..7.
+        if (appointment1.allocFrom.DayOfWeek == DayOfWeek.Sunday)
+          num8 = 7;
+        else
+          num8 = DataTypeFunctions.glCInt((object) appointment1.allocFrom.DayOfWeek);
+        int num15 = num8;
+        appointment1.weekDay = num15;
+        int num16 = DataTypeFunctions.glCInt((object) (num14 * (double) num12));
+        int num17 = DataTypeFunctions.glCInt((object) ((double) num13 * num14));
+        switch (sViewScale)
+        {
+          case "day":
+            num2 = lDivWidth - num1 - 22;
+            appointment1.left = num1;
+            appointment1.top = num16;
+            break;
+          case "workWeek":
+            // The 20 and 10 reserve space beside the five columns. The + 1 leaves a one-pixel gap
+            // between columns.
+            num2 = (lDivWidth - num1 - 20 - 10) / 5;
+            appointment1.left = num1 + (num2 + 1) * (num15 - 1);
+            if (sBrowserName == "msie")
+              appointment1.top = num16 + appointment1.allocFrom.Hour + num3;
+            else
+              appointment1.top = num16;
+            break;
+          case "week":
+            num2 = (lDivWidth - num1 - 20 - 10) / 7;
+            appointment1.left = num1 + (num2 + 1) * (num15 - 1);
+            if (sBrowserName == "msie")
+              appointment1.top = num16 + appointment1.allocFrom.Hour + 1;
+            else
+              appointment1.top = num16;
+            break;
+          case "planning":
+            Appointment appointment2 = appointment1;
+            appointment2.left = num1 - 1;
+            appointment2.left += System.Math.Max(num15 - 1, 0) * num6;
+            // num10 / 3 is integer pixels per hour, plus a fractional part for the minutes.
+            // Example: num10 = 16 and a 10:30 start with hour offset 0 gives 10 * 5 + 30 * 16 /
+            // 180 = about 53 px into the day column.
+            appointment2.left += DataTypeFunctions.glCInt((object) ((appointment2.allocFrom.Hour - num5) * (num10 / 3) + (double) appointment2.allocFrom.Minute * ((double) num10 / 180.0)));
+            break;
+          case "planningDay":
+            Appointment appointment5 = appointment1;
+            // The bar never starts left of the time column. Example: hours 8-17, width 1000 gives
+            // num11 = (1000 - 82) / 9 = 102. A 10:30 start is then 60 + 2 * 102 + 51 = 315, minus
+            // 1 outside "msie".
+            appointment5.left = System.Math.Max(num1, num1 + (appointment5.allocFrom.Hour - num5) * num11 + DataTypeFunctions.glCInt((object) ((double) appointment5.allocFrom.Minute * ((double) num11 / 60.0)))) - DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", 2, 1));
+            break;
+        }
+        switch (sViewScale)
+        {
+          case "planning":
+            Appointment appointment6 = appointment1;
+            appointment6.width -= 1;
+            // The width follows the same scale as left, and is at least 2 px so short allocations
+            // stay visible.
+            appointment6.width += DataTypeFunctions.glCInt((object) ((appointment6.allocTo.Hour - appointment6.allocFrom.Hour) * (num10 / 3) + (double) (appointment6.allocTo.Minute - appointment6.allocFrom.Minute) * ((double) num10 / 180.0)));
+                        appointment6.width = System.Math.Max(appointment6.width, 2);
+            appointment6.height = num7;
+            break;
+          case "planningDay":
+            Appointment appointment7 = appointment1;
+                        // For a start before the visible hours, the start minutes are added back
+                        // in. The hours before the window are subtracted in the next line.
+                        int lStartMinuteOffset = DataTypeFunctions.glCInt(BasicFunctions.IIf(appointment7.allocFrom.Hour < num5, DataTypeFunctions.glCInt((object) ((double) appointment7.allocFrom.Minute * ((double) num11 / 60.0))), 0));
+                        // The width is capped so the bar ends at the right edge of the visible
+                        // hours.
+                        appointment7.width = Math.Min(num11 * num9 - appointment7.left + num1 - 2, Math.Max(0, appointment7.allocTo.Hour - appointment7.allocFrom.Hour - Math.Max(0, num5 - appointment7.allocFrom.Hour)) * num11 + DataTypeFunctions.glCInt((object) ((double) (appointment7.allocTo.Minute - appointment7.allocFrom.Minute) * ((double) num11 / 60.0) + lStartMinuteOffset)) - 1);
+            appointment7.width = Math.Max(appointment7.width, 2);
+                        appointment7.height = num7;
+            break;
+          default:
+            // Height in the day and week views is the pixel difference between end and start
+            // minutes. Holiday text is attached for shading.
+            appointment1.height = num17 - num16;
+            appointment1.width = num2;
+            appointment1.holiday = ToolFunctions.gsGetHighDay(oClientInfo, appointment1.allocFrom);
+            break;
+        }
+        appointmentObjects.Add(appointment1);
+        rs.MoveNext();
+      }
+      return appointmentObjects;
+    }
+
+    /// <summary>
+    /// Returns the first visible hour of the workplace calendar. -2 means the fixed default 8. -1
+    /// means three hours before now. Any other value is used as it is.
+    /// </summary>
+    internal static int mlGetStartHour(ClientInfo oClientInfo)
+    {
+            int num = User.glGetUserPreference(oClientInfo, "WorkplaceCalendarStartHour", false, false, 8);
+            if (num == -2)
+                num = 8;
+            else if ((num == -1))
+                num = DateTime.Now.Hour - 3;
+            return num;
+    }
+
+        /// <summary>
+        /// Lays out appointments from taskDate and taskDueDate, not the allocation times. It is
+        /// used for split pieces. The 200 px reserve and 60 px time column are fixed. Other scales
+        /// keep the width left from an earlier element, which starts at 0.
+        /// </summary>
+        public static void gAdjustAppointmentProps(List<Appointment> lstAppointments, string sViewScale, int lDivWidth, int lDivHeight, string sBrowserName = "")
+        {
+            int num1 = 200;
+            int num2 = 60;
+            int num3 = 0;
+            int num4 = 3;
+            foreach (Appointment lstAppointment in lstAppointments)
+            {
+                int num5 = DataTypeFunctions.glCInt((object)lstAppointment.taskDate.DayOfWeek);
+                if (lstAppointment.taskDate.DayOfWeek == DayOfWeek.Sunday)
+                    num5 = 7;
+                double num6 = (double)lDivHeight / 1440.0;
+                int num7 = lstAppointment.taskDate.Hour * 60 + lstAppointment.taskDate.Minute;
+                int num8 = lstAppointment.taskDueDate.Hour * 60 + lstAppointment.taskDueDate.Minute;
+                int num9 = DataTypeFunctions.glCInt((object)(num6 * (double)num7));
+                int num10 = DataTypeFunctions.glCInt((object)((double)num8 * num6));
+                string str = sViewScale;
+                if (str == "day")
+                {
+                    num3 = lDivWidth - num1;
+                    lstAppointment.left = num2;
+                    lstAppointment.top = num9;
+                }
+                else if (str == "workWeek")
+                {
+                    num3 = (lDivWidth - num1 - num2) / 5;
+                    lstAppointment.left = num2 + (num3 + 1) * (num5 - 1);
+                    if (sBrowserName == "msie")
+                    {
+                        lstAppointment.top = num9 + lstAppointment.taskDate.Hour + num4;
+                    }
+                    else
+                        lstAppointment.top = num9;
+                }
+                else if (str == "week")
+                {
+                    num3 = (lDivWidth - num1 - num2) / 7;
+                    lstAppointment.left = num2 + (num3 + 1) * (num5 - 1);
+                    if (sBrowserName == "msie")
+                    {
+                        lstAppointment.top = num9 + lstAppointment.taskDate.Hour + 1;
+                    }
+                    else
+                        lstAppointment.top = num9;
+                }
+                lstAppointment.height = num10 - num9;
+                lstAppointment.width = num3;
+            }
+        }
+
+        /// <summary>
+        /// Assigns column slots to overlapping appointments. After the call, lOverlapped is the
+        /// number of columns in an appointment's overlap group and lOrderIndex is its column. An
+        /// appointment with no overlap keeps 1 and 0. Returns false for null or empty input.
+        /// </summary>
+        public static bool gbSetOrderIndex(List<Appointment> DayAppointments)
+        {
+            if (DayAppointments == null)
+                return false;
+            if (DayAppointments.Count > 0)
+            {
+                foreach (Appointment dayAppointment in DayAppointments)
+                {
+                    dayAppointment.lOverlapped = 1;
+                    dayAppointment.lOrderIndex = 0;
+                }
+
+                HashSet<List<Appointment>> lstApptColliding = new HashSet<List<Appointment>>();
+
+                int num1 = DayAppointments.Count - 2;
+                for (int index1 = 0; index1 <= num1; ++index1)
+                {
+                    Appointment dayAppointment1 = DayAppointments[index1];
+                    int num2 = DayAppointments.Count - 1;
+                    for (int index2 = index1 + 1; index2 <= num2; ++index2)
+                    {
+                        Appointment dayAppointment2 = DayAppointments[index2];
+                        // Two appointments collide when one starts inside the other, ends inside
+                        // the other, or encloses it. Back-to-back times (end equal to start) do
+                        // not collide.
+                        if ((dayAppointment2.allocFrom >= dayAppointment1.allocFrom && dayAppointment2.allocFrom < dayAppointment1.allocTo || dayAppointment2.allocTo > dayAppointment1.allocFrom && dayAppointment2.allocTo <= dayAppointment1.allocTo || dayAppointment2.allocFrom <= dayAppointment1.allocFrom && dayAppointment2.allocTo >= dayAppointment1.allocTo))
+                        {
+                            bool flag = true;
+                            // An appointment joins the first group that already holds either
+                            // partner, so chains of overlaps merge into one group.
+                            foreach (List<Appointment> list in lstApptColliding)
+                            {
+                                if (list.Contains(dayAppointment1))
+                                {
+                                    flag = false;
+                                    if (!list.Contains(dayAppointment2))
+                                        list.Add(dayAppointment2);
+                                    break;
+                                }
+                                if (list.Contains(dayAppointment2))
+                                {
+                                    flag = false;
+                                    if (!list.Contains(dayAppointment1))
+                                        list.Add(dayAppointment1);
+                                    break;
+                                }
+                            }
+                            if (flag)
+                            {
+                                List<Appointment> lstOverlappedAppos = new List<Appointment>();
+                                lstOverlappedAppos.Add(dayAppointment1);
+                                lstOverlappedAppos.Add(dayAppointment2);
+                                lstApptColliding.Add(lstOverlappedAppos);
+                            }
+                            // The cross references record direct overlaps. The layout pass below
+                            // uses them to tell which group members may share a column.
+                            dayAppointment1.CrossReferences.Add(dayAppointment2);
+                            dayAppointment2.CrossReferences.Add(dayAppointment1);
+                        }
+                    }
+                }
+
+                // The first unassigned member gets a new column. The next later member that does
+                // not overlap it directly shares that column, and each shared column reduces the
+                // group's column count by one. Example: A overlaps B and C, but B and C do not
+                // overlap. B gets column 1, C also gets column 1, and the group uses two columns.
+                foreach (List<Appointment> lstColliding in lstApptColliding)
+                {
+                    int iOverlapIndex = lstColliding.Count;
+                    int iOrderIndex = 0;
+                    int num2 = lstColliding.Count - 2;
+                    Appointment dayAppointment1;
+                    for (int index1 = 0; index1 <= num2; ++index1)
+                    {
+                        Appointment dayAppointment2 = lstColliding[index1];
+                        if (dayAppointment2.lOverlapped == 1)
+                        {
+                            dayAppointment2.lOverlapped = iOverlapIndex;
+                            dayAppointment2.lOrderIndex = iOrderIndex;
+                            ++iOrderIndex;
+                            int num3 = lstColliding.Count - 1;
+                            for (int index2 = index1 + 1; index2 <= num3; ++index2)
+                            {
+                                Appointment dayAppointment3 = lstColliding[index2];
+                                if (dayAppointment3.lOverlapped == 1)
+                                {
+                                    if (!dayAppointment2.CrossReferences.Contains(dayAppointment3))
+                                    {
+                                        --iOverlapIndex;
+                                        dayAppointment3.lOverlapped = iOverlapIndex;
+                                        dayAppointment3.lOrderIndex = dayAppointment2.lOrderIndex;
+                                        break;
+                                    }
+                                }
+                            }
+                        }
+                    }
+                    dayAppointment1 = lstColliding[lstColliding.Count - 1];
+                    if (dayAppointment1.lOverlapped == 1)
+                    {
+                        dayAppointment1.lOverlapped = iOverlapIndex;
+                        dayAppointment1.lOrderIndex = iOrderIndex;
+                    }
+                    // When columns were shared, every member gets the reduced column count so all
+                    // widths match.
+                    if (iOverlapIndex != lstColliding.Count)
+                    {
+                        foreach (Appointment dayAppointment2 in lstColliding)
+                            dayAppointment2.lOverlapped = iOverlapIndex;
+                    }
+                }
+                foreach (Appointment dayAppointment in DayAppointments)
+                {
+                    if (dayAppointment.lOverlapped < 1)
+                        dayAppointment.lOverlapped = 1;
+                }
+                return true;
+            }
+            else
+                return false;
+        }
+
+        /// <summary>
+        /// Runs the overlap layout separately per resource, so bars of different resources never
+        /// share columns. Always returns true for non-null input.
+        /// </summary>
+        public static bool gbSetOrderIndexPlanning(List<Appointment> lstDayAppointmentsForAll)
+        {
+            if (lstDayAppointmentsForAll == null)
+                return false;
+
+            IEnumerable < IGrouping < int, Appointment >> grouping = lstDayAppointmentsForAll.GroupBy(x => x.resourceID);
+
+            foreach (IGrouping<int, Appointment> groups in grouping.ToList())
+            {
+                List<Appointment> groupedAppointments = groups.ToList();
+                gbSetOrderIndex(groupedAppointments);
+            }
+            return true; 
+        }
+
+        /// <summary>
+        /// Splits the width among appointments sharing a minute slot. top and height are used as
+        /// minute indexes 0 to 1439, so top + height must stay below 1440. Example: width 120 in a
+        /// slot with three appointments becomes 40, and the third one moves 80 px right.
+        /// </summary>
+        public static void gAdjustOverlappingAppointmentsSize(
+            List<Appointment> lstAppoinments,
+            int lDivWith_Main)
+        {
+            List<HashSet<int>> intSetList = new List<HashSet<int>>();
+            for (int index = 1; index <= 1440; ++index)
+            {
+                HashSet<int> intSet = new HashSet<int>();
+                intSetList.Add(intSet);
+            }
+            foreach (Appointment lstAppoinment in lstAppoinments)
+            {
+                int num1 = lstAppoinment.top + lstAppoinment.height;
+                // The range is inclusive, so an appointment also claims the slot at its end.
+                // Example: top 0 and height 60 mark slots 0 to 60.
+                for (int index = lstAppoinment.top; index <= num1; ++index)
+                    intSetList[index].Add(lstAppoinment.taskID);
+            }
+            foreach (Appointment lstAppoinment1 in lstAppoinments)
+            {
+                int num1 = 1;
+                int num2 = 0;
+                int num3 = lstAppoinment1.top + lstAppoinment1.height;
+                for (int index = lstAppoinment1.top; index <= num3; ++index)
+                {
+                    // Only the busiest slot an appointment touches sets its width divisor and its
+                    // position within that slot.
+                    if (intSetList[index].Contains(lstAppoinment1.taskID) && intSetList[index].Count > num1)
+                    {
+                        num1 = intSetList[index].Count;
+                        num2 = intSetList[index].ToList<int>().IndexOf(lstAppoinment1.taskID);
+                        int num4 = intSetList[index].Count - 1;
+                        for (int index1 = 0; index1 <= num4; ++index1)
+                            lstAppoinment1.apptsInSlot.Add(DataTypeFunctions.gsCStr((object)intSetList[index].ToList<int>()[index1]));
+                    }
+                }
+                lstAppoinment1.width = DataTypeFunctions.glCInt((object)(lstAppoinment1.width / num1));
+                if (num2 != 0)
+                {
+                    int num4 = lstAppoinment1.left;
+                    int num5 = lstAppoinment1.width * num2;
+                    int num6 = num4 + num5;
+                    lstAppoinment1.left = num6;
+                }
+            }
+        }
+
+        public static string gsGetCalendarHighDayColorCode(ClientInfo oClientInfo)
+        {
+            return User.gsGetUserPreference(oClientInfo, "CalendarHighDayColorCode", false, false, "#FFFFFF");
+        }
+
+    /// <summary>
+    /// Number of stacked bars per resource row before the "more" icon appears. The default is 2.
+    /// </summary>
+    public static int glGetPlanningViewMaxOverlaps(ClientInfo oClientInfo)
+    {
+            return User.glGetUserPreference(oClientInfo, "CalendarPlanningViewMaxOverlaps", false, false, 2);
+    }
+
+    public static Size goGetPlanningViewMoreAppointmentsSize(ClientInfo oClientInfo)
+    {
+      Size size = new Size();
+      int num1 = 20;
+      size.Width = num1;
+      int num2 = 8;
+      size.Height = num2;
+      return size;
+    }
+
+    public static int glGetPlanningViewMinAppointmentHeight(ClientInfo oClientInfo)
+    {
+      return 32;
+    }
+
+    /// <summary>
+    /// Row height = overlaps * 32 + 8 for the icon. Example: the default 2 gives 72 px.
+    /// </summary>
+    public static int glGetPlanningViewResourceHeight(ClientInfo oClientInfo, int lMaxOverlaps = 0)
+    {
+      if (lMaxOverlaps == 0)
+        lMaxOverlaps = SchedulerTools.glGetPlanningViewMaxOverlaps(oClientInfo);
+      return lMaxOverlaps * SchedulerTools.glGetPlanningViewMinAppointmentHeight(oClientInfo) + SchedulerTools.goGetPlanningViewMoreAppointmentsSize(oClientInfo).Height;
+    }
+
+    public static Dictionary<int, string> gBuildAppointmentDivs(
+      ClientInfo oClientInfo,
+      List<Appointment> lstAppointments,
+      int lResourceID_currentUser = 0)
+    {
+      return SchedulerTools.gBuildAppointmentDivs(oClientInfo, lstAppointments, lResourceID_currentUser, "", (List<int>) null, "");
+    }
+
+    /// <summary>
+    /// Builds one HTML block per appointment, keyed 0,1,2... in output order. Keys are consecutive
+    /// over the emitted blocks, so skipped appointments leave no gaps.
+    /// </summary>
+    public static Dictionary<int, string> gBuildAppointmentDivs(
+      ClientInfo oClientInfo,
+      List<Appointment> lstAppointments,
+      int lResourceID_currentUser = 0,
+      string sView = "",
+      List<int> lstResourcIDs = null,
+      string sBrowserName = "")
+    {
+      int level = SchedulerTools.mlGetStartHour(oClientInfo);
+      Dictionary<int, string> dictionary = new Dictionary<int, string>();
+      int num1 = 0;
+      int newIndex;
+      int num2 = 0;
+      string oVal1 = "&#10;";
+      string str1 = "dd.MM.";
+      string sText1 = "(" + Dictionary.gsTranslate(oClientInfo, "mehrtägig") + ")";
+      string sText2 = "(" + Dictionary.gsTranslate(oClientInfo, "privat") + ")";
+      string str3 = "border-{0}: dotted cornflowerblue {1}px;";
+      int lResourceHeight = SchedulerTools.glGetPlanningViewResourceHeight(oClientInfo);
+      int lMaxOverlaps = SchedulerTools.glGetPlanningViewMaxOverlaps(oClientInfo);
+      int lExpandedResourceID = oClientInfo.oSessionCache.glGetValue("Calendar", "PlanningView", "ExpandedRessourceID", 0);
+      string format = "<div style='z-index:10; position: relative; Left:{0}px;Top:{1}px;Width:{2}px'><img src='" + oClientInfo.sWebPageRoot + "/images/more.png' style='position: absolute' title='" + Dictionary.gsTranslate(oClientInfo, "restliche Termine anzeigen") + "' onclick='mExpandPlanningViewForResource({3})'/></div>";
+      int num3 = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
+      int num4 = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
+      bool flag = User.glGetUserPreference(oClientInfo, "CalendarAppointmentsAllowMoveStep", false, false, 30) != 0;
+      foreach (Appointment lstAppointment in lstAppointments)
+      {
+        // In planning views the bars beyond the overlap limit are hidden unless the user has
+        // expanded that resource.
+        if (sView.StartsWith("planning") && lExpandedResourceID != lstAppointment.resourceID && lstAppointment.lOrderIndex > lMaxOverlaps - 1)
+          continue;
+        string empty1 = string.Empty;
+        string empty2 = string.Empty;
+        string empty3 = string.Empty;
+        string empty4 = string.Empty;
+        if (lstAppointment.disablePopup)
+          empty4 = " opacity:0.5;filter:Alpha(opacity=50);";
+        if (lstAppointment.taskID != 0)
+        {
+          SchedulerPermissions schedulerPermissions = new SchedulerPermissions(oClientInfo, lstAppointment.taskID);
+          SchedulerPermissions oPerm = schedulerPermissions;
+          // Private appointments where the user is not an attendee get no double-click handler, so
+          // they cannot be opened.
+          bool flag1 = oPerm.bIsPrivate && !oPerm.bIsAttendee;
+          if (flag1)
+            empty2 = "";
+          else
+            empty2 = " onDblclick='onAppointmentClick(" + lstAppointment.allocationID.ToString() + ", event)'";
+          if (User.glGetUserPreference(oClientInfo, "calApptPopup_Mouseover", false, false, 0) == -1)
+            empty3 = " onmouseover='mOnApptSingleClick(event," + lstAppointment.allocationID.ToString() + ")'";
+
+          // onclick for apptPopup
+          empty1 = " onclick='mOnApptSingleClick(event," + lstAppointment.allocationID.ToString() + ")'";
+
+          // Dragging is offered only for single-day appointments outside planning views, when
+          // CalendarAppointmentsAllowMoveStep is not 0 and the user may update the task.
+          if (!lstAppointment.isMultiDay & flag && !sView.StartsWith("planning"))
+          {
+            if (oPerm.gbTaskPermissionUpdate())
+              empty3 += " draggable='true' ondragstart='drag(event)'";
+          }
+        }
+        FastString osHTML = new FastString();
+        newIndex = 0;
+        int num5 = lstAppointment.left;
+        int num6 = lstAppointment.top;
+        int num7 = lstAppointment.width;
+        int num8 = lstAppointment.height;
+        if (!sView.StartsWith("planning"))
+        {
+          if (sView.ToLower().Contains("week") && sBrowserName == "msie")
+          {
+            // Narrows by the weekday index to absorb the per-column border offset under "msie".
+            // The height also gains one pixel per hour spanned.
+            num5 = lstAppointment.left + 1 - lstAppointment.weekDay;
+            if (sView == "workWeek")
+              newIndex = -2;
+            num8 = lstAppointment.height + lstAppointment.allocTo.Hour - lstAppointment.allocFrom.Hour;
+          }
+          // Leaves a right margin of 15% minus 5 px, but at least 4 px. Example: width 100 gives
+          // 90, and width 40 gives 36.
+          num7 = lstAppointment.width - Math.Max(Convert.ToInt32(Math.Ceiling((double) lstAppointment.width * 0.15 - 5.0)), 4);
+        }
+        else
+        {                    
+          if (lstResourcIDs != null)
+          {
+            num2 = lstResourcIDs.IndexOf(lstAppointment.resourceID);
+            // Each resource row is offset by its index in lstResourcIDs times the row height.
+            // Under "msie" it is offset by one more pixel per row.
+            newIndex = num2 * lResourceHeight + DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", num2, (object) 0));
+            if (lstAppointment.isMultiDay && sView.EndsWith("Day"))
+              num6 -= DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", num2, (object) 0));
+          }
+          num8 -= DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", -1, (object) 0));
+        }
+        // Own appointments get z-index 4 and those of other resources 3, so the user's own bars
+        // sit on top.
+        osHTML.bAppend(string.Format("<div taskID='{0}' id='{8}' class='Appointment' style='Top:{1}px;Left:{2}px;Height:{3}px;Width:{4}px;z-index:{7};{6}'{5}{9}>", (object) lstAppointment.taskID, (object) (num6 + newIndex), (object) num5, (object) num8, (object) num7, (object) empty1, (object) empty4, lstAppointment.resourceID != lResourceID_currentUser ? (object) '3' : (object) '4', (object) lstAppointment.allocationID, (object) empty3));
+        FastString fastString1 = new FastString();
+        // The tooltip text uses "&#10;" as a line break inside the title attribute.
+        fastString1.bAppend(System.Web.HttpUtility.HtmlEncode(lstAppointment.taskDescription) + oVal1);
+        if (lstAppointment.isMultiDay)
+        {
+          fastString1.bAppend(sText1 + (lstAppointment.isPrivate ? sText2 : "") + oVal1);
+          if (sView.StartsWith("planning"))
+            fastString1.bAppend(string.Format("{0} {1} - {2} {3}", (object) lstAppointment.taskDate.ToString(str1), (object) lstAppointment.taskTimeFrom, (object) lstAppointment.multiDayapptEndDate.ToString(str1), (object) lstAppointment.taskTimeTo));
+          else
+          {
+            fastString1.bAppend(string.Format("{0} - {1}", (object) lstAppointment.taskDate.ToString(str1), (object) lstAppointment.taskTimeFrom) + oVal1);
+            fastString1.bAppend(string.Format("{0} - {1}", (object) lstAppointment.multiDayapptEndDate.ToString(str1), (object) lstAppointment.taskTimeTo) + oVal1);
+          }
+        }
+        else
+        {
+          if (lstAppointment.isPrivate)
+            fastString1.bAppend(sText2 + oVal1);
+          fastString1.bAppend(string.Format("{0} - {1}", (object) lstAppointment.taskTimeFrom, (object) lstAppointment.taskTimeTo) + oVal1);
+        }
+        string newValue = "";
+        if (sView == "planningDay")
+        {
+          Appointment appointment = lstAppointment;
+          if (appointment.allocFrom.Hour < num3)
+            newValue += string.Format(str3, (object) "left", (object) 5);
+          if (appointment.allocTo.Hour > num4 || appointment.allocTo.Hour == num4 && appointment.allocTo.Minute > 0)
+            newValue += string.Format(str3, (object) "right", (object) 2);
+        }
+        osHTML.bAppend(string.Format("<div taskID='{0}' id='{2}' class='Appointment_Content' {4} title='{3}' style='Height:{1}px;{5}", (object) lstAppointment.taskID, (object) num8, (object) lstAppointment.allocationID, (object) fastString1.sString, (object) empty1, (object) newValue));
+        if (Extensions.bIsNotNullOrEmpty(lstAppointment.appointmentTypeColor))
+          osHTML.bAppend(";background-color:" + lstAppointment.appointmentTypeColor);
+        if (Extensions.bIsNotNullOrEmpty(lstAppointment.appointmentCustomColor))
+          osHTML.bAppend(";border-color:" + lstAppointment.appointmentCustomColor);
+        // Pushes the text down into the visible area when the appointment starts before the first
+        // visible hour and ends more than an hour after it. The scale is 1200 px per day. Example:
+        // start hour 8 and an appointment from 6 gives (8 - 6 + 0.2) * 50 = 110 px.
+        if (!sView.StartsWith("planning") && level > 3 && (lstAppointment.allocFrom.Hour < level && lstAppointment.allocTo.Hour > level + 1))
+          osHTML.bAppend(";padding-top:" + DataTypeFunctions.glCInt((object) (((double) level - (double) lstAppointment.allocFrom.Hour + 0.2) * 60.0 * 1200.0 / 1440.0)).ToString() + "px;");
+        osHTML.bAppend("'");
+        osHTML.bAppend(empty3);
+        osHTML.bAppend(empty2);
+        osHTML.bAppend(">");
+        osHTML.bAppend(string.Format("<div taskID='{0}'>", (object) lstAppointment.taskID));
+        osHTML.bAppend(XmlFunctions.gsXMLEncode(lstAppointment.taskDescription));
+        osHTML.bAppend("</div>");
+        osHTML.bAppend(string.Format("<div taskID='{0}' class='Appointment_Timespan'>", (object) lstAppointment.taskID));
+        if (lstAppointment.isMultiDay)
+        {
+          osHTML.bAppend(sText1 + (lstAppointment.isPrivate ? sText2 : "") + "<br>");
+          if (sView.StartsWith("planning"))
+            osHTML.bAppend(string.Format("{0} {1} - {2} {3}<br>", (object) lstAppointment.taskDate.ToString(str1), (object) lstAppointment.taskTimeFrom, (object) lstAppointment.multiDayapptEndDate.ToString(str1), (object) lstAppointment.taskTimeTo));
+          else
+          {
+            osHTML.bAppend(string.Format("{0} - {1}<br>", (object) lstAppointment.taskDate.ToString(str1), (object) lstAppointment.taskTimeFrom));
+            osHTML.bAppend(string.Format("{0} - {1}<br>", (object) lstAppointment.multiDayapptEndDate.ToString(str1), (object) lstAppointment.taskTimeTo));
+          }
+        }
+        else
+        {
+          if (lstAppointment.isPrivate)
+            osHTML.bAppend(sText2 + "<br>");
+          osHTML.bAppend(string.Format("{0} - {1}", (object) lstAppointment.taskTimeFrom, (object) lstAppointment.taskTimeTo));
+        }
+        osHTML.bAppend("</div>");
+        if (User.glGetUserPreference(oClientInfo, "CalendarViewTaskText", false, false, 0) == -1)
+        {
+          osHTML.bAppend("<div style='position:absolute;bottom:0'>");
+          osHTML.bAppend(lstAppointment.taskText);
+          osHTML.bAppend("</div>");
+        }
+        osHTML.bAppend("</div>");
+        osHTML.bAppend("</div>");
+                // The "more" icon is put on the last visible bar when the group has more members
+                // than the overlap limit. It sits at that bar's bottom-right corner and is 20 px
+                // wide.
+                if (sView.StartsWith("planning") && 
+          lExpandedResourceID != lstAppointment.resourceID && 
+          (lstAppointment.lOverlapped > lMaxOverlaps && 
+          lstAppointment.lOrderIndex == lMaxOverlaps - 1))
+          osHTML.bAppend(string.Format(format, (object) (num5 + num7 - SchedulerTools.goGetPlanningViewMoreAppointmentsSize(oClientInfo).Width), (object) (num6 + newIndex + num8), (object) 20, (object) lstAppointment.resourceID));
+        DynamicObject dynamicObject = new DynamicObject();
+        dynamicObject.set_Prop("TaskID", (object) lstAppointment.taskID);
+        dynamicObject.set_Prop("AllocationID", (object) lstAppointment.allocationID);
+        dynamicObject.set_Prop("osHTML", (object) osHTML);
+        // Handlers may replace osHTML through the event. The value read back is what gets stored,
+        // so it must still be a FastString.
+        SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentDivHTML", "", (object) dynamicObject);
+        FastString osHTML1 = (FastString) dynamicObject.get_oProp("osHTML", (object) null);
+        dictionary.Add(num1, osHTML1.sString);
+        ++num1;
+      }
+      return dictionary;
+    }
+
+    /// <summary>
+    /// Builds the info bar for one day: employee birthdays, contact birthdays, trade-fair events,
+    /// tasks, then events. dicTasks values are [desc, due date, due time, type, command], as built
+    /// by mGetDicOfTasksByRecordset. sTimeSpanUpperLimit is passed to the client when the task list
+    /// is collapsed.
+    /// </summary>
+    public static string gBuildInfoBarDiv(
+      ClientInfo oClientInfo,
+      Dictionary<int, List<string>> dicTasks,
+      List<Appointment> lstEvents,
+      Recordset rsCrmEvents,
+      Dictionary<int, List<string>> dicEmployeeBirthdays,
+      Dictionary<int, List<string>> dicContactBirthdays,
+      string sTimeSpanUpperLimit)
+    {
+      FastString fastString = new FastString();
+      int lTaskID = 0;
+      string sTaskOnClickEvent = "";
+      string str1 = "";
+      int lTaskType = 0;
+      string sImgSrc = "";
+      string sImgPath = "";
+      string sVal;
+      string strAttachments;
+      if (dicEmployeeBirthdays.Count > 0)
+      {
+                sImgPath = "calBirthday.png";
+                sImgSrc = "<img src=\"" + oClientInfo.sWebPageRoot + "/images/button/" + sImgPath + "\" class=\"InfoBarIco\" >";
+                fastString.bAppend("<div id='infoBarCrmEvents'>");
+        foreach (KeyValuePair<int, List<string>> keyValuePair in dicEmployeeBirthdays)
+        {
+          // Employee ids are built from the label without spaces. Contact ids use the birth date
+          // instead.
+          fastString.bAppend(string.Format("<div id='infoBarBirthday_{0}' class='InfoBarTasks'>", (object) System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[1].Replace(" ", ""))));
+          fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", (object) ""));
+          fastString.bAppend(sImgSrc);
+          fastString.bAppend("</div>");
+          fastString.bAppend(System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[1]));
+          fastString.bAppend("</div>");
+        }
+        fastString.bAppend("</div>");
+      }
+      if (dicContactBirthdays.Count > 0)
+      {
+                sImgPath = "calBirthday.png";
+                sImgSrc = "<img src=\"" + oClientInfo.sWebPageRoot + "/images/button/" + sImgPath + "\" class=\"InfoBarIco\" >";
+                fastString.bAppend("<div id='infoBarCrmEvents'>");
+        foreach (KeyValuePair<int, List<string>> keyValuePair in dicContactBirthdays)
+        {
+          fastString.bAppend(string.Format("<div id='infoBarBirthday_{0}' class='InfoBarTasks'>", (object) System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[0])));
+          fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", (object) ""));
+          fastString.bAppend(sImgSrc);
+          fastString.bAppend("</div>");
+          fastString.bAppend(System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[1]));
+          fastString.bAppend("</div>");
+        }
+        fastString.bAppend("</div>");
+      }
+      if (rsCrmEvents.RecordCount > 0)
+      {
+                sImgPath = "calCRMEvent.png";
+                sImgSrc = "<img src=\"" + oClientInfo.sWebPageRoot + "/images/button/" + sImgPath + "\" class=\"InfoBarIco\" >";
+                fastString.bAppend("<div id='infoBarCrmEvents'>");
+        rsCrmEvents.MoveFirst();
+        while (!rsCrmEvents.EOF)
+        {
+          string shortDateString1 = rsCrmEvents["CRMEventDate"].dtValue.ToString("d/M");
+          string shortDateString2 = rsCrmEvents["CRMEventDateTo"].dtValue.ToString("d/M");
+          fastString.bAppend(string.Format("<div id='infoBarCrmEvent_{0}' class='InfoBarTasks' onclick=\"gOpenEntityMethod('CRMEvents','Edit', {0});\">", (object) rsCrmEvents["CRMEventID"].sValue));
+          fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", (object) ""));
+          fastString.bAppend(sImgSrc);
+          fastString.bAppend("</div>");
+          fastString.bAppend(string.Format("{0}: {1} - {2}, {3}", (object) System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventName"].sValue), (object) shortDateString1, (object) shortDateString2, (object) System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventCity"].sValue)));
+          fastString.bAppend("</div>");
+          rsCrmEvents.MoveNext();
+        }
+        fastString.bAppend("</div>");
+      }
+      // Up to three tasks are listed in full. Four or more show two tasks plus a "+N" entry.
+      // Example: five tasks show two and "+3 Aufgaben".
+      if (dicTasks.Count > 0 && dicTasks.Count < 4)
+      {
+                sImgPath = "calTask.png";
+                sImgSrc = "<img src=\"" + oClientInfo.sWebPageRoot + "/images/button/" + sImgPath + "\" class=\"InfoBarIco\" >";
+                foreach (KeyValuePair<int, List<string>> task in dicTasks)
+        {
+          lTaskID = task.Key;
+          sVal = task.Value[0];
+          str1 = task.Value[2];
+          sTaskOnClickEvent = "";
+          lTaskType = DataTypeFunctions.glCInt((object) task.Value[3]);
+          strAttachments = task.Value[4];
+          sTaskOnClickEvent = SchedulerTools.msGetOnlickEventByTaskType(dicTasks, lTaskID, lTaskType, strAttachments);
+          fastString.bAppend(SchedulerTools.msBuildInfoBarDivTasks(lTaskID, sTaskOnClickEvent, sImgSrc, str1, sVal));
+        }
+      }
+      else if (dicTasks.Count > 3)
+      {
+                sImgPath = "calTask.png";
+                sImgSrc = "<img src=\"" + oClientInfo.sWebPageRoot + "/images/button/" + sImgPath + "\" class=\"InfoBarIco\" >";
+                int num = 0;
+        foreach (KeyValuePair<int, List<string>> task in dicTasks)
+        {
+          if (num > 1)
+            break;
+          lTaskID = task.Key;
+          sVal = task.Value[0];
+          str1 = task.Value[2];
+          sTaskOnClickEvent = "";
+          lTaskType = DataTypeFunctions.glCInt((object) task.Value[3]);
+          strAttachments = task.Value[4];
+          sTaskOnClickEvent = SchedulerTools.msGetOnlickEventByTaskType(dicTasks, lTaskID, lTaskType, strAttachments);
+          fastString.bAppend(SchedulerTools.msBuildInfoBarDivTasks(lTaskID, sTaskOnClickEvent, sImgSrc, str1, sVal));
+          ++num;
+        }
+        fastString.bAppend(string.Format("<div id='infoBarTask_{0}' class='InfoBarTasks' onclick='mOnTaskCountClick({0})'>", (object) string.Format("\"{0}\"", (object) sTimeSpanUpperLimit)));
+        fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", (object) ""));
+        fastString.bAppend(sImgSrc);
+        fastString.bAppend("</div>");
+        fastString.bAppend(string.Format("+{0} {1}", (object) (dicTasks.Count - 2), (object) Dictionary.gsTranslate(oClientInfo, "Aufgaben")));
+        fastString.bAppend("</div>");
+      }
+            sImgPath = "calEvent.png";
+            sImgSrc = "<img src=\"" + oClientInfo.sWebPageRoot + "/images/button/" + sImgPath + "\" class=\"InfoBarIco\" >";
+            // With no events the event container is left out entirely.
+            if (lstEvents.Count == 0)
+        return fastString.sString;
+      fastString.bAppend(string.Format("<div id='infoBarEvents' class='infoBarEvents'>", Array.Empty<object>()));
+      foreach (Appointment aEvent in lstEvents)
+        fastString.bAppend(SchedulerMonth.gBuildAppointmentDiv(oClientInfo, aEvent, sImgSrc, false, false));
+      fastString.bAppend("</div>");
+      return fastString.sString;
+    }
+
+    /// <summary>
+    /// Builds one info bar column per day for the first lDayCount days, Monday first.
+    /// dicWeekTimeSpan must hold an entry for each of those days, whose item [4] is the day's short
+    /// date. lDivWith is reduced by one pixel, presumably for the column border.
+    /// </summary>
+    public static string gBuildInfoBarDivForWeekVeiw(
+      ClientInfo oClientInfo,
+      List<Appointment> lstEvents,
+      Recordset rsTasksWeek,
+      Recordset rsCrmEvents,
+      Dictionary<int, List<string>> dicEmployeeBirthdays,
+      Dictionary<int, List<string>> dicContactBirthdays,
+      Dictionary<DayOfWeek, List<string>> dicWeekTimeSpan,
+      int lDayCount,
+      int lDivWith)
+    {
+      Recordset rsTasksForWeek = DataTools.grsCopyRecordset(rsTasksWeek);
+      Recordset recordset1 = new Recordset();
+      Dictionary<int, List<string>> dicEmployeeBirthdaysForDay = new Dictionary<int, List<string>>();
+      Dictionary<int, List<string>> dicContactBirthdaysForDay = new Dictionary<int, List<string>>();
+      --lDivWith;
+      FastString fastString = new FastString();
+      fastString.bAppend("<div id='infoBarWeek' class='InfoBarWeek'>");
+      int num = lDayCount;
+            for (int index = 1; index <= num; ++index)
+            {
+                switch (index)
+                {
+                    case 1:
+                        dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
+                        dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
+                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
+                        List<Appointment> all1 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForMonday));
+                        Dictionary<int, List<string>> dicTasksForDay1 = new Dictionary<int, List<string>>();
+                        if (rsTasksWeek.RecordCount != 0)
+                        {
+                            // The task copy is rewound before each day, because
+                            // mGetDicOfTasksByRecordset reads to EOF.
+                            rsTasksForWeek.MoveFirst();
+                            dicTasksForDay1 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Monday);
+                        }
+                        fastString.bAppend(string.Format("<div id='infoBarWeekMonday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        // The first task's due date is passed as the upper limit for the "+N"
+                        // link.
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay1, all1, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay1.Count != 0 ? dicTasksForDay1[dicTasksForDay1.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend("</div>");
+                        break;
+                    case 2:
+                        dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
+                        dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
+                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
+                        List<Appointment> all2 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForTuesday));
+                        Dictionary<int, List<string>> dicTasksForDay2 = new Dictionary<int, List<string>>();
+                        if (rsTasksWeek.RecordCount != 0)
+                        {
+                            rsTasksForWeek.MoveFirst();
+                            dicTasksForDay2 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Tuesday);
+                        }
+                        fastString.bAppend(string.Format("<div id='infoBarWeekTuesday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay2, all2, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay2.Count != 0 ? dicTasksForDay2[dicTasksForDay2.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend("</div>");
+                        break;
+                    case 3:
+                        dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
+                        dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
+                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
+                        List<Appointment> all3 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForWednesday));
+                        Dictionary<int, List<string>> dicTasksForDay3 = new Dictionary<int, List<string>>();
+                        if (rsTasksWeek.RecordCount != 0)
+                        {
+                            rsTasksForWeek.MoveFirst();
+                            dicTasksForDay3 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Wednesday);
+                        }
+                        fastString.bAppend(string.Format("<div id='infoBarWeekWednesday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay3, all3, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay3.Count != 0 ? dicTasksForDay3[dicTasksForDay3.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend("</div>");
+                        break;
+                    case 4:
+                        dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
+                        dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
+                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
+                        List<Appointment> all4 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForThursday));
+                        Dictionary<int, List<string>> dicTasksForDay4 = new Dictionary<int, List<string>>();
+                        if (rsTasksWeek.RecordCount != 0)
+                        {
+                            rsTasksForWeek.MoveFirst();
+                            dicTasksForDay4 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Thursday);
+                        }
+                        fastString.bAppend(string.Format("<div id='infoBarWeekThursday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay4, all4, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay4.Count != 0 ? dicTasksForDay4[dicTasksForDay4.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend("</div>");
+                        break;
+                    case 5:
+                        dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
+                        dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
+                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
+                        List<Appointment> all5 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForFriday));
+                        Dictionary<int, List<string>> dicTasksForDay5 = new Dictionary<int, List<string>>();
+                        if (rsTasksWeek.RecordCount != 0)
+                        {
+                            rsTasksForWeek.MoveFirst();
+                            dicTasksForDay5 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Friday);
+                        }
+                        fastString.bAppend(string.Format("<div id='infoBarWeekFriday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay5, all5, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay5.Count != 0 ? dicTasksForDay5[dicTasksForDay5.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend("</div>");
+                        break;
+                    case 6:
+                        dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
+                        dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
+                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
+                        List<Appointment> all6 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForSaturday));
+                        Dictionary<int, List<string>> dicTasksForDay6 = new Dictionary<int, List<string>>();
+                        if (rsTasksWeek.RecordCount != 0)
+                        {
+                            rsTasksForWeek.MoveFirst();
+                            dicTasksForDay6 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Saturday);
+                        }
+                        fastString.bAppend(string.Format("<div id='infoBarWeekSaturday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay6, all6, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay6.Count != 0 ? dicTasksForDay6[dicTasksForDay6.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend("</div>");
+                        break;
+                    case 7:
+                        dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
+                        dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
+                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
+                        List<Appointment> all7 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForSunday));
+                        Dictionary<int, List<string>> dicTasksForDay7 = new Dictionary<int, List<string>>();
+                        if (rsTasksWeek.RecordCount != 0)
+                        {
+                            rsTasksForWeek.MoveFirst();
+                            dicTasksForDay7 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Sunday);
+                        }
+                        fastString.bAppend(string.Format("<div id='infoBarWeekSunday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay7, all7, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay7.Count != 0 ? dicTasksForDay7[dicTasksForDay7.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend("</div>");
+                        break;
+                }
+      }
+      fastString.bAppend("</div>");
+      return fastString.sString;
+    }
+
+    public static string gBuildInfoBarDivForWeekVeiwPrint(
+      ClientInfo oClientInfo,
+      List<Appointment> lstEvents,
+      Recordset rsTasksWeek,
+      Recordset rsCrmEvents,
+      Dictionary<int, List<string>> dicEmployeeBirthdays,
+      Dictionary<int, List<string>> dicContactBirthdays,
+      Dictionary<DayOfWeek, List<string>> dicWeekTimeSpan,
+      int lDayCount,
+      int lDivWith)
+    {
+      Recordset rsTasksForWeek = DataTools.grsCopyRecordset(rsTasksWeek);
+      Recordset recordset1 = new Recordset();
+      Dictionary<int, List<string>> dicEmployeeBirthdaysForDay = new Dictionary<int, List<string>>();
+      Dictionary<int, List<string>> dicContactBirthdaysForDay = new Dictionary<int, List<string>>();
+      --lDivWith;
+      FastString fastString = new FastString();
+      // This first pass computes every day's data and then discards it. The output comes only from
+      // the loop below.
+      using (Dictionary<DayOfWeek, List<string>>.KeyCollection.Enumerator enumerator = dicWeekTimeSpan.Keys.GetEnumerator())
+      {
+        while (enumerator.MoveNext())
+        {
+          DayOfWeek oDayOfWeek = enumerator.Current;
+          dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[oDayOfWeek][4]));
+          dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[oDayOfWeek][4]));
+          recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[oDayOfWeek][4]));
+          IEnumerable<Appointment> source = lstEvents.Where<Appointment>((Func<Appointment, bool>) (a => a.weekDay == (int) oDayOfWeek));
+          List<Appointment> lstAppointmentsForWeek = (List<Appointment>) null;
+          if (source != null)
+            lstAppointmentsForWeek = source.ToList<Appointment>();
+          SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, oDayOfWeek);
+        }
+      }
+      int num1 = lDayCount;
+            List<Appointment> all;
+      for (int index = 1; index <= num1; ++index)
+      {
+        Dictionary<int, List<string>> dictionary;
+        switch (index)
+        {
+          case 1:
+            dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
+            dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
+            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
+            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForMonday));
+            dictionary = new Dictionary<int, List<string>>();
+            if (rsTasksWeek.RecordCount != 0)
+            {
+              rsTasksForWeek.MoveFirst();
+              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Monday);
+            }
+            fastString.bAppend(string.Format("<div id='infoBarWeekMonday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend("</div>");
+            break;
+          case 2:
+            dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
+            dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
+            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
+            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForTuesday));
+            dictionary = new Dictionary<int, List<string>>();
+            if (rsTasksWeek.RecordCount != 0)
+            {
+              rsTasksForWeek.MoveFirst();
+              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Tuesday);
+            }
+            fastString.bAppend(string.Format("<div id='infoBarWeekTuesday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend("</div>");
+            break;
+          case 3:
+            dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
+            dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
+            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
+            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForWednesday));
+            dictionary = new Dictionary<int, List<string>>();
+            if (rsTasksWeek.RecordCount != 0)
+            {
+              rsTasksForWeek.MoveFirst();
+              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Wednesday);
+            }
+            fastString.bAppend(string.Format("<div id='infoBarWeekWednesday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend("</div>");
+            break;
+          case 4:
+            dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
+            dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
+            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
+            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForThursday));
+            dictionary = new Dictionary<int, List<string>>();
+            if (rsTasksWeek.RecordCount != 0)
+            {
+              rsTasksForWeek.MoveFirst();
+              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Thursday);
+            }
+            fastString.bAppend(string.Format("<div id='infoBarWeekThursday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend("</div>");
+            break;
+          case 5:
+            dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
+            dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
+            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
+            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForFriday));
+            dictionary = new Dictionary<int, List<string>>();
+            if (rsTasksWeek.RecordCount != 0)
+            {
+              rsTasksForWeek.MoveFirst();
+              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Friday);
+            }
+            fastString.bAppend(string.Format("<div id='infoBarWeekFriday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend("</div>");
+            break;
+          case 6:
+            dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
+            dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
+            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
+            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForSaturday));
+            dictionary = new Dictionary<int, List<string>>();
+            if (rsTasksWeek.RecordCount != 0)
+            {
+              rsTasksForWeek.MoveFirst();
+              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Saturday);
+            }
+            fastString.bAppend(string.Format("<div id='infoBarWeekSaturday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend("</div>");
+            break;
+          case 7:
+            dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
+            dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
+            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
+            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForSunday));
+            dictionary = new Dictionary<int, List<string>>();
+            if (rsTasksWeek.RecordCount != 0)
+            {
+              rsTasksForWeek.MoveFirst();
+              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Sunday);
+            }
+            fastString.bAppend(string.Format("<div id='infoBarWeekSunday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend("</div>");
+            break;
+        }
+      }
+      fastString.bAppend("</div>");
+      string sString = fastString.sString;
+      return fastString.sString;
+    }
+
+    /// <summary>
+    /// Builds the onclick script for a task by type. Type 0 opens the task, and type 1 opens a
+    /// favorite. Type 2 opens an entity from "entity;id". Type 3 uses parts 1 and 2 of the
+    /// ';'-separated command. Other types and task id 0 give an empty string.
+    /// </summary>
+    public static string msGetOnlickEventByTaskType(
+      Dictionary<int, List<string>> dicTasks,
+      int lTaskID,
+      int lTaskType,
+      string sTaskCommand)
+    {
+      if (lTaskID == 0)
+        return string.Empty;
+      string str1 = string.Empty;
+      string[] strArray = new string[0];
+      Array.Clear((Array) strArray, 0, strArray.Length);
+      switch (lTaskType)
+      {
+        case 0:
+          str1 = string.Format("mOnTaskClick({0})", (object) lTaskID);
+          break;
+        case 1:
+          str1 = "mOpenFavorite('" + sTaskCommand + "');";
+          break;
+        case 2:
+          strArray = StringFunctions.Split(sTaskCommand, ";");
+          str1 = "gOpenEntityMethod(\"" + strArray[0] + "\",'Edit',\"" + strArray[1] + "\");";
+          break;
+        case 3:
+          strArray = StringFunctions.Split(sTaskCommand, ";");
+          str1 = "mMakeAgreement(\"" + strArray[1] + "\",\"" + strArray[2] + "\",\"" + DataTypeFunctions.gsCStr((object) lTaskID) + "\");";
+          break;
+      }
+      return str1;
+    }
+
+    /// <summary>
+    /// onclick is written without quotes, so sTaskOnclickEvent must not contain spaces or it will
+    /// break the attribute.
+    /// </summary>
+    public static string msBuildInfoBarDivTasks(
+      int lTaskID,
+      string sTaskOnclickEvent,
+      string sImgSrc,
+      string sTaskDuetime,
+      string sTaskDesc)
+    {
+      FastString fastString = new FastString();
+      fastString.bAppend(string.Format("<div id='infoBarTask_{0}' class='InfoBarTasks' onclick={1}>", (object) lTaskID, (object) sTaskOnclickEvent));
+      fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", (object) lTaskID));
+      fastString.bAppend(sImgSrc);
+      fastString.bAppend("</div>");
+      fastString.bAppend(string.Format("{0} - {1}", (object) sTaskDuetime, (object) System.Web.HttpUtility.HtmlEncode(sTaskDesc)));
+      fastString.bAppend("</div>");
+      return fastString.sString;
+    }
+
+    /// <summary>
+    /// Collects the tasks due on the given weekday from the current cursor position to EOF, keyed
+    /// by TaskID. A duplicate TaskID throws from Dictionary.Add.
+    /// </summary>
+    public static Dictionary<int, List<string>> mGetDicOfTasksByRecordset(
+      Recordset rsTasksForWeek,
+      DayOfWeek dDayOfWeek)
+    {
+      Dictionary<int, List<string>> dictionary = new Dictionary<int, List<string>>();
+      while (!rsTasksForWeek.EOF)
+      {
+        if (rsTasksForWeek["TaskDueDate"].dtValue.DayOfWeek == dDayOfWeek)
+        {
+          List<string> stringList = new List<string>();
+          stringList.Add(rsTasksForWeek["TaskDesc"].sValue);
+          stringList.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortDateString());
+          stringList.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortTimeString());
+          stringList.Add(rsTasksForWeek["TaskType"].sValue);
+          stringList.Add(rsTasksForWeek["TaskCommand"].sValue);
+          dictionary.Add(Convert.ToInt32(rsTasksForWeek["TaskID"].sValue), stringList);
+        }
+        rsTasksForWeek.MoveNext();
+      }
+      return dictionary;
+    }
+
+    public static Dictionary<int, List<string>> mGetDicOfTasksByRecordset(
+      Recordset rsTasksForWeek,
+      DateTime dtDay)
+    {
+      Dictionary<int, List<string>> dictionary = new Dictionary<int, List<string>>();
+      if (rsTasksForWeek != null)
+      {
+        rsTasksForWeek.MoveFirst();
+        while (!rsTasksForWeek.EOF)
+        {
+          // This matches the exact due date and time, so only tasks due at exactly dtDay are
+          // included.
+          if (rsTasksForWeek["TaskDueDate"].dtValue == dtDay)
+          {
+            List<string> stringList = new List<string>();
+            stringList.Add(rsTasksForWeek["TaskDesc"].sValue);
+            stringList.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortDateString());
+            stringList.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortTimeString());
+            stringList.Add(rsTasksForWeek["TaskType"].sValue);
+            stringList.Add(rsTasksForWeek["TaskCommand"].sValue);
+            dictionary.Add(Convert.ToInt32(rsTasksForWeek["TaskID"].sValue), stringList);
+          }
+          rsTasksForWeek.MoveNext();
+        }
+      }
+      return dictionary;
+    }
+
+    /// <summary>
+    /// Matches by day of month only, so it is meant for a list that is already limited to one week
+    /// or month. Keys are renumbered from 0.
+    /// </summary>
+    public static Dictionary<int, List<string>> mGetBirthdaysByDay(
+      Dictionary<int, List<string>> dicBirthdays,
+      DateTime dDate)
+    {
+      Dictionary<int, List<string>> dictionary = new Dictionary<int, List<string>>();
+      int num = 0;
+      foreach (KeyValuePair<int, List<string>> keyValuePair in dicBirthdays)
+      {
+        if (DateTime.Parse(keyValuePair.Value[0]).Day == dDate.Day)
+        {
+          dictionary.Add(num, keyValuePair.Value);
+          ++num;
+        }
+      }
+      return dictionary;
+    }
+
+    /// <summary>
+    /// Returns [start SQL literal, end SQL literal at 23:59:59, long date text] for oDate's day.
+    /// </summary>
+    public static List<string> gGetTimeSpanForToday(DateTime oDate)
+    {
+      List<string> stringList = new List<string>();
+      stringList.Add(DataTools.gsDateTime2Sql((object) oDate.Date));
+      List<string> source = stringList;
+      DateTime dateTime = oDate.Date.AddDays(1.0);
+      string str = DataTools.gsDateTime2Sql((object) dateTime.AddSeconds(-1.0));
+      source.Add(str);
+      stringList.Add(oDate.ToLongDateString());
+      return stringList;
+    }
+
+        /// <summary>
+        /// Replaces the current culture's day and month names in a long date with their dictionary
+        /// translations. The string must parse in CurrentCulture.
+        /// </summary>
+        public static string gsTranslateLongDateString(ClientInfo oClientInfo, string sLongDateString)
+        {
+            CultureInfo cultureInfo = CultureInfo.CurrentCulture;
+            DayOfWeek dayOfWeek = DateTime.Parse(sLongDateString, (IFormatProvider) cultureInfo).DayOfWeek;
+            string dayName = DateTimeFormatInfo.CurrentInfo.GetDayName(dayOfWeek);
+            string translatedDayName = Dictionary.gsTranslate(oClientInfo, dayName);
+            int month = DateTime.Parse(sLongDateString, (IFormatProvider) cultureInfo).Month;
+            string monthName = DateTimeFormatInfo.CurrentInfo.GetMonthName(month);
+            string translatedMonthName = Dictionary.gsTranslate(oClientInfo, monthName);
+            sLongDateString = sLongDateString.Replace(dayName, translatedDayName);
+            sLongDateString = sLongDateString.Replace(monthName, translatedMonthName);
+            return sLongDateString;
+        }
+
+        /// <summary>
+        /// Maps each day of the scale to [start SQL literal, end SQL literal at 23:59:59, day name,
+        /// month name of oDay, short date]. Weeks run Monday to Sunday. Unknown scales give an
+        /// empty dictionary.
+        /// </summary>
+        public static Dictionary<DayOfWeek, List<string>> gGetTimeSpan(
+      DateTime oDay,
+      CultureInfo oCultureInfo,
+      string sScale)
+    {
+      DayOfWeek[] dayOfWeekArray;
+      switch (sScale)
+      {
+        case "day":
+        case "planningDay":
+          dayOfWeekArray = new DayOfWeek[1]
+          {
+            oDay.DayOfWeek
+          };
+          break;
+        case "workWeek":
+          dayOfWeekArray = new DayOfWeek[5]
+          {
+            DayOfWeek.Monday,
+            DayOfWeek.Tuesday,
+            DayOfWeek.Wednesday,
+            DayOfWeek.Thursday,
+            DayOfWeek.Friday
+          };
+          break;
+        case "week":
+        case "planning":
+          dayOfWeekArray = new DayOfWeek[7]
+          {
+            DayOfWeek.Monday,
+            DayOfWeek.Tuesday,
+            DayOfWeek.Wednesday,
+            DayOfWeek.Thursday,
+            DayOfWeek.Friday,
+            DayOfWeek.Saturday,
+            DayOfWeek.Sunday
+          };
+          break;
+        case "month":
+          dayOfWeekArray = new DayOfWeek[1]
+          {
+            oDay.DayOfWeek
+          };
+          break;
+        default:
+          dayOfWeekArray = new DayOfWeek[0];
+          break;
+      }
+      Dictionary<DayOfWeek, List<string>> dictionary = new Dictionary<DayOfWeek, List<string>>();
+      foreach (DayOfWeek dayOfWeek1 in dayOfWeekArray)
+      {
+        List<string> stringList = new List<string>();
+        DayOfWeek dayOfWeek2 = dayOfWeek1;
+        // Sunday is counted as 7 so it falls at the end of the week. Example: from a Wednesday
+        // (3), Monday is 2 days back and Sunday is 4 days ahead.
+        if (dayOfWeek2 == DayOfWeek.Sunday)
+          dayOfWeek2 = (DayOfWeek) 7;
+        DateTime dateTime;
+        if (oDay.DayOfWeek == DayOfWeek.Sunday)
+          dateTime = oDay.AddDays((double) (((int) oDay.DayOfWeek - (int) dayOfWeek2 + 7) * -1));
+        else
+          dateTime = oDay.AddDays((double) (((int) oDay.DayOfWeek - (int) dayOfWeek2) * -1));
+        stringList.Add(DataTools.gsDateTime2Sql((object) dateTime.Date));
+        List<string> source = stringList;
+        DateTime dateTimeEnd = dateTime.Date.AddDays(1.0);
+        string str1 = DataTools.gsDateTime2Sql((object) dateTimeEnd.AddSeconds(-1.0));
+        source.Add(str1);
+        if (dayOfWeek2 == (DayOfWeek) 7)
+          dayOfWeek2 = DayOfWeek.Sunday;
+        stringList.Add(oCultureInfo.DateTimeFormat.GetDayName(dayOfWeek2));
+        // The month name comes from oDay and not from each computed day, so all entries of a week
+        // share it.
+        stringList.Add(oCultureInfo.DateTimeFormat.GetMonthName(oDay.Month));
+        List<string> stringList1 = stringList;
+        string shortDateString = dateTime.Date.ToShortDateString();
+        stringList1.Add(shortDateString);
+        dictionary.Add(dayOfWeek2, stringList);
+      }
+      return dictionary;
+    }
+
+        /// <summary>
+        /// Builds the popup for one appointment, by task id or, when lTaskID is 0, by allocation
+        /// id. DISTINCT returns one row per participating resource. An unknown id returns an empty
+        /// string.
+        /// </summary>
+        public static string gsBuildApptPopupHTML(
+  ClientInfo oClientInfo,
+  int lTaskID,
+  int lAllocationID = 0)
+        {
+            bool privatePermissions = false;
+
+            SchedulerPermissions schedulerPermissions = (SchedulerPermissions)null;
+            StringBuilder stringBuilder1 = new StringBuilder();
+            stringBuilder1.Append("SELECT DISTINCT ");
+            stringBuilder1.Append("tsTasks.TaskID,AllocationID,CAST(tdResources.ResourceDesc as nvarchar(max)) AS ResourceDesc,tsTasks.AddressID,AllocationPlanID,");
+            stringBuilder1.Append("CAST(TaskDesc as nvarchar(max)) AS TaskDesc, CAST(CreatorName as nvarchar(max)) AS CreatorName, TaskDate, TaskDueDate,");
+            stringBuilder1.Append("CAST(TaskText as nvarchar(max)) AS TaskText, CAST(TaskLocation as nvarchar(max)) as TaskLocation,");
+            stringBuilder1.Append("Importance,IsPrivate,AllocationReminderDate,AppointmentTypeDesc,ReminderDate,");
+            stringBuilder1.Append("tsTasks.TaskCycle,SeriesEndDate,SeriesDayMode,SeriesDayCount,SeriesWeekCount,Monday,Tuesday,WednesDay,Thursday,Friday,Saturday,Sunday,");
+            stringBuilder1.Append("SeriesMonthMode,SeriesMonthDayCount,SeriesMonthWeekID,SeriesMonthDayID,SeriesMonthCount,");
+            stringBuilder1.Append("SeriesYearMode,SeriesYearDayCount,SeriesYearDayID,SeriesYearMonthID,SeriesYearWeekID");
+            stringBuilder1.Append(" FROM tsTasks");
+            stringBuilder1.Append(" RIGHT JOIN tdResourceAllocation ON tsTasks.ResourcePlanningID = tdResourceAllocation.AllocationPlanID");
+            stringBuilder1.Append(" LEFT JOIN tdAppointmentTypes ON tsTasks.AppointmentTypeID = tdAppointmentTypes.AppointmentTypeID");
+            stringBuilder1.Append(" LEFT JOIN tsTaskSeries ON tsTaskSeries.TaskID = tsTasks.TaskID");
+            stringBuilder1.Append(" INNER JOIN tdResources ON tdResourceAllocation.ResourceID = tdResources.ResourceID WHERE ");
+            if (lTaskID == 0)
+            {
+                stringBuilder1.Append("AllocationID=");
+                stringBuilder1.Append(lAllocationID);
+            }
+            else
+            {
+                stringBuilder1.Append("tsTasks.TaskID=");
+                stringBuilder1.Append(lTaskID);
+            }
+            Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, stringBuilder1.ToString());
+
+            if (recordset.EOF)
+                return string.Empty;
+            // DateDiff "d" counts midnight crossings, so "multi-day" here needs at least two.
+            // Example: a task from Monday evening to Wednesday morning counts, one ending Tuesday
+            // does not.
+            bool hasMultipleDays = DataTypeFunctions.DateDiff("d", recordset["TaskDate"].dtValue, recordset["TaskDueDate"].dtValue) > 1L;
+            string str1 = (string)null;
+            int lVal = recordset["AddressID"].lValue;
+            if (lVal > 0)
+            {
+                int num4 = DataMethods.glGetDBValue(oClientInfo, "r.DocumentID", "tdDocumentReferences r", "r.IsMainPicture=-1 AND r.ReferenceID=" + lVal.ToString(), 0, PublicEnums.wfEnumDataSources.Auto);
+                if (num4 != 0)
+                {
+                    string contentType = "";
+                    str1 = DocDocumentsT.gsGetDocumentLink(oClientInfo, false, num4, false, "", ref contentType);
+                }
+            }
+            if (string.IsNullOrEmpty(str1))
+                str1 = "../../../images/button/profile_male_150.png";
+            if (lTaskID > 0)
+            {
+                schedulerPermissions = new SchedulerPermissions(oClientInfo, lTaskID);
+                SchedulerPermissions oPerm = schedulerPermissions;
+                // The permission object exists only for lTaskID > 0. The private text below is
+                // read from it, so private handling relies on a task id being given.
+                privatePermissions = oPerm.bIsPrivate && !oPerm.bIsAttendee;
+            }
+            FastString popupHTML = new FastString();
+
+            popupHTML.bAppend(string.Format("<table id='apptPopup_{0}' class='apptPopupTable' height='100%' cellspacing='0' cellpadding='0' width='100%' " + DataTypeFunctions.gsCStr(BasicFunctions.IIf(privatePermissions, "", "onDblclick='onAppointmentClick({1})'")) + ">", (object)lTaskID, (object)recordset["AllocationID"].sValue));
+            popupHTML.bAppend("<tr id='tr00'>");
+            if (User.glGetUserPreference(oClientInfo, "calApptPopup_Image", false, false, 0) != 0)
+            {
+                popupHTML.bAppend(string.Format("<td style='vertical-align: text-top;'><img id='apptPopupPic_{0}' src='{1}' class='apptPopupPic' width='75px'/></td>", (object)lTaskID, (object)str1));
+            }
+
+            popupHTML.bAppend(string.Format("<td id='apptPopupInfo_{0}'>", (object)lTaskID));
+            popupHTML.bAppend(string.Format("<p>{0}</p>", (object)(privatePermissions ? schedulerPermissions.sPrivateAppointmentText : System.Web.HttpUtility.HtmlEncode(recordset["TaskDesc"].sValue))));
+            if (User.glGetUserPreference(oClientInfo, "calApptPopup_AppointmentType", false, false, 0) == -1)
+                popupHTML.bAppend(string.Format("<p>{0}</p>", (object)System.Web.HttpUtility.HtmlEncode(recordset["AppointmentTypeDesc"].sValue)));
+            if (hasMultipleDays)
+            {
+                popupHTML.bAppend(string.Format("<p>({0})</p>", (object)Dictionary.gsTranslate(oClientInfo, "mehrtägig")));
+                if (User.glGetUserPreference(oClientInfo, "calApptPopup_StartTime", false, false, 0) != 0)
+                {
+                    popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", (object)lTaskID, (object)recordset["TaskDate"].dtValue.ToShortDateString()));
+                    popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} {2}</b></p>", (object)lTaskID, (object)recordset["TaskDate"].dtValue.ToShortTimeString(), (object)Dictionary.gsTranslate(oClientInfo, "Uhr")));
+                }
+                if (User.glGetUserPreference(oClientInfo, "calApptPopup_EndTime", false, false, 0) != 0)
+                {
+                    popupHTML.bAppend("<p class='ApptPopup_p'>-</p>");
+                    popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", (object)lTaskID, (object)recordset["TaskDueDate"].dtValue.ToShortDateString()));
+                    popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} {2}</b></p>", (object)lTaskID, (object)recordset["TaskDueDate"].dtValue.ToShortTimeString(), (object)Dictionary.gsTranslate(oClientInfo, "Uhr")));
+                }
+            }
+            else if (User.glGetUserPreference(oClientInfo, "calApptPopup_StartTime", false, false, 0) != 0)
+            {
+                popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", (object)lTaskID, (object)recordset["TaskDate"].dtValue.ToShortDateString()));
+                popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} - {2} {3}</b></p>", (object)lTaskID, (object)recordset["TaskDate"].dtValue.ToShortTimeString(), (object)recordset["TaskDueDate"].dtValue.ToShortTimeString(), (object)Dictionary.gsTranslate(oClientInfo, "Uhr")));
+            }
+            if (User.glGetUserPreference(oClientInfo, "calApptPopup_CycleData", false, false, 0) == -1 && recordset["TaskCycle"].lValue != 0L)
+            {
+                // AbbreviatedDayNames is Sunday-first (index 0). The translated strArray is
+                // Monday-first, so ids 1 to 7 index it with - 1.
+                string[] abbreviatedDayNames = oGetCultureInfo(oClientInfo).DateTimeFormat.AbbreviatedDayNames;
+                string[] strArray = new string[7]
+                {
+          Dictionary.gsTranslate(oClientInfo, "Montag"),
+          Dictionary.gsTranslate(oClientInfo, "Dienstag"),
+          Dictionary.gsTranslate(oClientInfo, "Mittwoch"),
+          Dictionary.gsTranslate(oClientInfo, "Donnerstag"),
+          Dictionary.gsTranslate(oClientInfo, "Freitag"),
+          Dictionary.gsTranslate(oClientInfo, "Samstag"),
+          Dictionary.gsTranslate(oClientInfo, "Sonntag")
+                };
+                popupHTML.bAppend(string.Format("<p>{0}<br>", (object)Dictionary.gsTranslate(oClientInfo, "Serie:")));
+                if (recordset["TaskCycle"].lValue == 1L)
+                {
+                    string oVal = recordset["SeriesDayMode"].lValue == 0L ? Dictionary.gsTranslate(oClientInfo, "Tage") : Dictionary.gsTranslate(oClientInfo, "Arbeitstage");
+                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", (object)Dictionary.gsTranslate(oClientInfo, "Alle"), (object)recordset["SeriesDayCount"].lValue, (object)oVal));
+                }
+                else if (recordset["TaskCycle"].lValue == 2L)
+                {
+                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", (object)Dictionary.gsTranslate(oClientInfo, "Alle"), (object)recordset["SeriesDayCount"].lValue, (object)Dictionary.gsTranslate(oClientInfo, "Woche(n)")));
+                    string str2 = "";
+                    if (recordset["Monday"].lValue == -1L)
+                        str2 = str2 + ", " + abbreviatedDayNames[1];
+                    if (recordset["Tuesday"].lValue == -1L)
+                        str2 = str2 + ", " + abbreviatedDayNames[2];
+                    if (recordset["WednesDay"].lValue == -1L)
+                        str2 = str2 + ", " + abbreviatedDayNames[3];
+                    if (recordset["Thursday"].lValue == -1L)
+                        str2 = str2 + ", " + abbreviatedDayNames[4];
+                    if (recordset["Friday"].lValue == -1L)
+                        str2 = str2 + ", " + abbreviatedDayNames[5];
+                    if (recordset["Saturday"].lValue == -1L)
+                        str2 = str2 + ", " + abbreviatedDayNames[6];
+                    if (recordset["Sunday"].lValue == -1L)
+                        str2 = str2 + ", " + abbreviatedDayNames[0];
+                    if (str2.StartsWith(", "))
+                        str2 = str2.Remove(0, 2);
+                    popupHTML.bAppend(string.Format("{0}<br>", (object)str2));
+                }
+                else if (recordset["TaskCycle"].lValue == 4L)
+                {
+                    if (recordset["SeriesMonthMode"].lValue == 1L)
+                        popupHTML.bAppend(string.Format("{0} {1}. {2}<br>", (object)Dictionary.gsTranslate(oClientInfo, "Am"), (object)recordset["SeriesMonthDayCount"].lValue, (object)Dictionary.gsTranslate(oClientInfo, "Tag des Monats,")));
+                    if (recordset["SeriesMonthMode"].lValue == 2L)
+                        popupHTML.bAppend(string.Format("{0} {1}. {2} {3}<br>", new object[4]
+                        {
+                  (object) Dictionary.gsTranslate(oClientInfo, "An jedem"),
+                  (object) recordset["SeriesMonthWeekID"].lValue,
+                  (object) strArray[(int) recordset["SeriesMonthDayID"].lValue - 1],
+                  (object) (Dictionary.gsTranslate(oClientInfo, "des Monats") + ",")
+                        }));
+                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", (object)Dictionary.gsTranslate(oClientInfo, "alle"), (object)recordset["SeriesMonthCount"].lValue, (object)Dictionary.gsTranslate(oClientInfo, "Monate")));
+                }
+                else if (recordset["TaskCycle"].lValue == 6L)
+                {
+                    if (recordset["SeriesYearMode"].lValue == 1L)
+                        popupHTML.bAppend(string.Format("{0} {1}. {2} {3}<br>", new object[4]
+                        {
+                  (object) Dictionary.gsTranslate(oClientInfo, "Am"),
+                  (object) recordset["SeriesYearDayCount"].lValue,
+                  (object) new DateTime(2015, (int) recordset["SeriesYearMonthID"].lValue, 1).ToString("MMMM", (IFormatProvider) CultureInfo.CurrentCulture),
+                  (object) Dictionary.gsTranslate(oClientInfo, "des Jahres")
+                        }));
+                    if (recordset["SeriesYearMode"].lValue == 2L)
+                        popupHTML.bAppend(string.Format("{0} {1}. {2} {3} {4}<br>", new object[5]
+                        {
+                  (object) Dictionary.gsTranslate(oClientInfo, "An jedem"),
+                  (object) recordset["SeriesYearWeekID"].lValue,
+                  (object) strArray[(int) recordset["SeriesYearDayID"].lValue - 1],
+                  (object) Dictionary.gsTranslate(oClientInfo, "im"),
+                  (object) new DateTime(2015, (int) recordset["SeriesYearMonthID"].lValue, 1).ToString("MMMM", (IFormatProvider) CultureInfo.CurrentCulture)
+                        }));
+                }
+                popupHTML.bAppend(string.Format("{0} {1}</p>", (object)Dictionary.gsTranslate(oClientInfo, "bis zum"), (object)recordset["SeriesEndDate"].dtValue.ToShortDateString()));
+            }
+            if (User.glGetUserPreference(oClientInfo, "calApptPopup_ReminderTime", false, false, 0) == -1 && Extensions.bIsNotNullOrEmpty(recordset["ReminderDate"].sValue))
+            {
+                popupHTML.bAppend(string.Format("<p id='apptPopupReminderDate_{0}' class='ApptPopup_p'>{1}</p>", (object)lTaskID, (object)Dictionary.gsTranslate(oClientInfo, "Erinnern ab:")));
+                popupHTML.bAppend(string.Format("<p id='apptPopupReminderDate_{0}' class='ApptPopup_p'>{1}</p>", (object)lTaskID, (object)recordset["ReminderDate"].dtValue.ToShortDateString()));
+                popupHTML.bAppend(string.Format("<p id='apptPopupReminderTime_{0}' class='ApptPopup_p'>{1} {2}</p>", (object)lTaskID, (object)recordset["ReminderDate"].dtValue.ToShortTimeString(), (object)Dictionary.gsTranslate(oClientInfo, "Uhr")));
+            }
+            if (User.glGetUserPreference(oClientInfo, "calApptPopup_Location", false, false, 0) != 0)
+                popupHTML.bAppend(string.Format("<p id='apptPopupLocation_{0}'>{1}</p>", (object)lTaskID, (object)(privatePermissions ? schedulerPermissions.sPrivateAppointmentText : System.Web.HttpUtility.HtmlEncode(recordset["TaskLocation"].sValue))));
+
+            popupHTML.bAppend("</td>");
+            popupHTML.bAppend("<td id='closeApptPopup' style='vertical-align: top;' class='CloseApptPopup' onclick='closeApptPopup(event)'>");
+            popupHTML.bAppend("<img id='closeApptPopupIco' src='../../../images/button/ClosePopup_16x16.png' width='10px'/>");
+            popupHTML.bAppend("</td>");
+            popupHTML.bAppend("</tr>");
+            string oVal1 = string.Empty;
+            if (User.glGetUserPreference(oClientInfo, "calApptPopup_Symbols", false, false, 0) != 0)
+            {
+                switch (recordset["Importance"].lValue)
+                {
+                    case 1:
+                        oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/priority_arrow_down.gif\" class=\"InfoBarIco\">";
+                        break;
+                    case 2:
+                        oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/exclamation_mark.gif\" class=\"InfoBarIco\">";
+                        break;
+                }
+                if (Extensions.bIsNotNullOrEmpty(recordset["AllocationReminderDate"].sValue))
+                    oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/remind.gif\" class=\"InfoBarIco\">";
+                if (recordset["IsPrivate"].lValue == -1L)
+                    oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/isPrivate.gif\" class=\"InfoBarIco\">";
+                if (hasMultipleDays)
+                    oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/clock.gif\" class=\"InfoBarIco\">";
+            }
+            if (User.glGetUserPreference(oClientInfo, "calApptPopup_Participants", false, false, 0) != 0)
+            {
+                string str2 = string.Empty;
+                string oVal2 = string.Empty;
+                int num4 = 0;
+                if (!privatePermissions)
+                {
+                    // The participant list walks the remaining rows and adds a name only when
+                    // ResourceDesc changes from the previous row.
+                    while (!recordset.EOF)
+                    {
+                        if (str2 != recordset["ResourceDesc"].sValue)
+                        {
+                            ++num4;
+                            str2 = recordset["ResourceDesc"].sValue;
+                            oVal2 = oVal2 + string.Format("<li>{0}</li>", (object)System.Web.HttpUtility.HtmlEncode(str2));
+                        }
+                        recordset.MoveNext();
+                    }
+                }
+                else
+                    oVal2 = schedulerPermissions.sPrivateAppointmentText;
+                // The two-persons icon appears only when more than one distinct resource was
+                // listed.
+                if (num4 > 1)
+                    oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/twoPersons.gif\" class=\"InfoBarIco\">";
+                if (!string.IsNullOrEmpty(oVal1))
+                {
+                    popupHTML.bAppend("<tr style=\"margin-bottom:2px;margin-top:2px;\">");
+                    popupHTML.bAppend("<td>");
+                    popupHTML.bAppend("</td>");
+                    popupHTML.bAppend("<td colspan='2'>");
+                    popupHTML.bAppend(oVal1);
+                    popupHTML.bAppend("</td></tr>");
+                }
+                popupHTML.bAppend(string.Format("<tr id='tr01'>", Array.Empty<object>()));
+                popupHTML.bAppend(string.Format("<td id='apptPopupParticipant' colspan='2'>", Array.Empty<object>()));
+                popupHTML.bAppend(string.Format("<hr>", Array.Empty<object>()));
+                popupHTML.bAppend(string.Format("<p>{0}</p>", (object)Dictionary.gsTranslate(oClientInfo, "Teilnehmer")));
+                if (!string.IsNullOrEmpty(oVal2))
+                {
+                    popupHTML.bAppend(string.Format("<ul style='list-style-type: circle'>", Array.Empty<object>()));
+                    popupHTML.bAppend(oVal2);
+                    popupHTML.bAppend(string.Format("</ul>", Array.Empty<object>()));
+                }
+            }
+            popupHTML.bAppend(string.Format("</tr>", Array.Empty<object>()));
+            popupHTML.bAppend(string.Format("</td>", Array.Empty<object>()));
+            popupHTML.bAppend(string.Format("</table>", Array.Empty<object>()));
+            DynamicObject dynamicObject = new DynamicObject();
+            dynamicObject.set_Prop("TaskID", (object)lTaskID);
+            dynamicObject.set_Prop("AllocationID", (object)lAllocationID);
+            dynamicObject.set_Prop("osHTML", (object)popupHTML);
+            // Handlers may replace osHTML. The returned HTML is what they leave behind.
+            SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentPopupHTML", "", (object)dynamicObject);
+            FastString fastString2 = (FastString)dynamicObject.get_oProp("osHTML", (object)null);
+            return fastString2.sString;
+        }
+
+        public static bool sFindAppointmentsForMonday(Appointment oAppointment)
+    {
+      return oAppointment.weekDay == 1;
+    }
+
+    public static bool sFindAppointmentsForTuesday(Appointment oAppointment)
+    {
+      return oAppointment.weekDay == 2;
+    }
+
+    public static bool sFindAppointmentsForWednesday(Appointment oAppointment)
+    {
+      return oAppointment.weekDay == 3;
+    }
+
+    public static bool sFindAppointmentsForThursday(Appointment oAppointment)
+    {
+      return oAppointment.weekDay == 4;
+    }
+
+    public static bool sFindAppointmentsForFriday(Appointment oAppointment)
+    {
+      return oAppointment.weekDay == 5;
+    }
+
+    public static bool sFindAppointmentsForSaturday(Appointment oAppointment)
+    {
+      return oAppointment.weekDay == 6;
+    }
+
+    public static bool sFindAppointmentsForSunday(Appointment oAppointment)
+    {
+      // Sunday may be stored as 7 or as 0, depending on which layout set weekDay.
+      if (oAppointment.weekDay != 7)
+        return oAppointment.weekDay == 0;
+      return true;
+    }
+
+    public static string sGetDayNamesRow(
+      ClientInfo oClientInfo,
+      int lDivWidth,
+      int lAbsolutLeft,
+      Dictionary<DayOfWeek, List<string>> dicWeekTimeSpan,
+      string sViewType = "")
+    {
+      FastString fastString = new FastString();
+            string format = "ddd, d.MM";
+      string str = "";
+      string calendarHighDayColorCode = gsGetCalendarHighDayColorCode(oClientInfo);
+      fastString.bAppend(string.Format("<div id='dayNameRow_{0}' style='left:{2}px;' class='DayNameRow'>", (object) "1", (object) lDivWidth, (object) lAbsolutLeft));
+      foreach (DayOfWeek key in dicWeekTimeSpan.Keys)
+      {
+        string s = dicWeekTimeSpan[key][2];
+        // Turns the SQL start literal into a parseable date by inserting dashes at positions 5 and
+        // 8 and stripping quotes. The positions assume an opening quote followed by a four-digit
+        // year, month and day.
+        string dateString = dicWeekTimeSpan[key][1].ToString().Insert(5, "-").Insert(8, "-").Replace("'", "");
+        string str2 = DateTime.Parse(dateString).ToString(format, (IFormatProvider) oGetCultureInfo(oClientInfo));
+                if (!string.IsNullOrWhiteSpace(ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate((object) DateTime.Parse(dateString).ToShortDateString()))))
+                    str = "background-color: " + calendarHighDayColorCode + ";";
+        else
+          str = "";
+        fastString.bAppend(string.Format("<div id='{0}' style='width: {1}px;" + str + "' class='DayNameItem' onclick='onDaySlotClick(\"{2}\")' onmouseover='this.style.color={3}' onmouseout='this.style.color={4}'>", (object) ("DayNameItem_" + DateTime.Parse(dateString).ToShortDateString()), (object) lDivWidth, (object) DateTime.Parse(dateString).ToShortDateString(), (object) "\"#a0d0ff\"", (object) "\"\""));
+        if (!(sViewType == "month"))
+          fastString.bAppend(string.Format("{0} {1}", (object) str2, (object) string.Format("{0}", (object) ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate((object) DateTime.Parse(dateString).ToShortDateString())))));
+        fastString.bAppend("</div>");
+      }
+      return fastString.sString;
+    }
+
+    /// <summary>
+    /// Writes one header cell per hour from start to end hour inclusive, repeated for lDayCount
+    /// days. Every cell except the last hour is lDivWidth / hours wide. Example: hours 8-17 give 10
+    /// cells per day, 9 of them lDivWidth / 9 px wide.
+    /// </summary>
+    public static string sGetHoursRow(
+      ClientInfo oClientInfo,
+      int lDivWidth,
+      int lAbsolutLeft,
+      int lDayCount,
+      string sViewType = "")
+    {
+      FastString fastString = new FastString();
+      fastString.bAppend(string.Format("<div id='dayNameRow_{0}' style='left:{2}px;' class='DayNameRow'>", (object) "1", (object) lDivWidth, (object) lAbsolutLeft));
+      int lDayNumber;
+      int lHour;
+      int lHourStart = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
+      int lHourEnd = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
+      int lHours = lHourEnd - lHourStart;
+      int num = lDayCount - 1;
+      lDayNumber = 0;
+      while (lDayNumber <= num)
+      {
+        int num2 = lHourEnd;
+        lHour = lHourStart;
+        while (lHour <= num2)
+        {
+          fastString.bAppend(string.Format("<div id='{0}' style='text-align: left; width: {1};' class='DayNameItem'>", (object)("DayNameItem_" + lDayNumber.ToString()), BasicFunctions.IIf(lHour == lHourEnd, (object)"auto", (object)((lDivWidth / lHours).ToString() + "px"))));
+          fastString.bAppend(lHour.ToString("00"));
+          fastString.bAppend("</div>");
+          ++lHour;
+        }
+        ++lDayNumber;
+      }
+      fastString.bAppend("</div>");
+      return fastString.sString;
+    }
+
+        /// <summary>
+        /// Maps the session language code to a culture. Unknown codes fall back to de-DE.
+        /// </summary>
+        public static CultureInfo oGetCultureInfo(ClientInfo oClientInfo)
+        {
+            switch (oClientInfo.oClientProperties.sCurrentLanguage)
+            {
+                case "D":
+                    return new CultureInfo("de-DE");
+                case "E":
+                    return new CultureInfo("en-GB");
+                case "I":
+                    return new CultureInfo("it-IT");
+                case "IT":
+                    return new CultureInfo("it-IT");
+                case "S":
+                    return new CultureInfo("es-ES");
+                case "RU":
+                    return new CultureInfo("ru-RU");
+                case "PL":
+                    return new CultureInfo("pl-PL");
+                case "F":
+                    return new CultureInfo("fr-FR");
+                case "CH":
+                    return new CultureInfo("de-CH");
+                case "NL":
+                    return new CultureInfo("nl-NL");
+                default:
+                    return new CultureInfo("de-DE");
+            }
+        }
+
+        /// <summary>
+        /// dicDays must hold the 42 cells of a six-week month grid, keyed 0 to 41. The range runs
+        /// from the first cell's midnight to the last cell's 23:59:59. Resource id 0 is dropped,
+        /// and an empty list falls back to the current user's resource.
+        /// </summary>
+        public static Recordset oGetTasksMonth(
+      ClientInfo oClientInfo,
+      List<int> lstResourceIDs,
+      Dictionary<int, List<DateTime>> dicDays)
+    {
+      string sDayStart = DataTools.gsDateTime2Sql((object) dicDays[0][0]);
+      DateTime dateTime = dicDays[41][0];
+      dateTime = dateTime.AddDays(1.0);
+      string sDayEnd = DataTools.gsDateTime2Sql((object) dateTime.AddSeconds(-1.0));
+      string sResourceID = string.Join<int>(",", (IEnumerable<int>) ((IEnumerable<int>) ((IEnumerable<int>) lstResourceIDs).Where<int>((Func<int, bool>) (id => id != 0))).ToArray<int>());
+      return SchedulerTools.gGetResourceAllocations(oClientInfo, sDayStart, sDayEnd, sResourceID);
+    }
+
+    public static DateTime FirstDayOfMonth(DateTime sourceDate)
+    {
+      return new DateTime(sourceDate.Year, sourceDate.Month, 1);
+    }
+
+    public static DateTime LastDayOfMonth(DateTime sourceDate)
+    {
+      DateTime dateTime = new DateTime(sourceDate.Year, sourceDate.Month, 1);
+      // Adding a month to day 1 and stepping back one day gives the last day whatever the month
+      // length, including February in leap years.
+      return dateTime.AddMonths(1).AddDays(-1.0);
+    }
+
+    /// <summary>
+    /// Two null arrays count as equal. Elements are compared with Equals on a's element, so a must
+    /// not contain null elements.
+    /// </summary>
+    public static bool bAreArraysEqual<T>(T[] a, T[] b)
+    {
+      if (a == null && b == null)
+        return true;
+      if (a == null || b == null || a.Length != b.Length)
+        return false;
+      int upperBound = a.GetUpperBound(0);
+      for (int index = 0; index <= upperBound; ++index)
+      {
+        if (!a[index].Equals((object) b[index]))
+          return false;
+      }
+      return true;
+    }
+
+    /// <summary>
+    /// Looks up the resource linked to the current user by initials. Returns 0 when none exists.
+    /// </summary>
+    internal static int mlGetResourceIDOfCurrentUser(ClientInfo oClientInfo)
+    {
+            return DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "Userinitials=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), 0, PublicEnums.wfEnumDataSources.Auto);
+    }
+
+    /// <summary>
+    /// Reads the resources the user ticked. Preferences are named "calCheckbox_&lt;id&gt;" with
+    /// value -1. Only ids the user may execute under permission area 9500 are returned.
+    /// </summary>
+    public static List<int> gGetResourceIDs(ClientInfo oClientInfo)
+    {
+      List<int> intList1 = new List<int>();
+      string sWhere = "Preference LIKE 'calCheckbox_%' AND PrefValue like '-1' AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser);
+      Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "Preference", "tsUserPreferences", sWhere, "", "", PublicEnums.wfEnumDataSources.Auto);
+      while (!recordset.EOF)
+      {
+        string sValue = recordset["Preference"].sValue;
+        // The id is the text after the first underscore. Text that is not a number yields whatever
+        // glCInt makes of it.
+        int lID = DataTypeFunctions.glCInt((object) sValue.Substring(sValue.IndexOf("_") + 1));
+        if (ItemApprovals.gbCheckItemPermission(oClientInfo, 9500, lID, Permissions.wfEnumPermissions.wfPermissionExecute, "", 0))
+          intList1.Add(lID);
+        recordset.MoveNext();
+      }
+      return intList1;
+    }
+  }
+}

@@ -1,0 +1,92 @@
+using System;
+using dorrador.Sys.Tools;
+using dorrador.Sys.Data;
+using static dorrador.BusinessTasks.Base.RestApi.DataAccessMethods;
+using dorrador.BusinessTasks.Base.RestApi;
+
+namespace dorrador.BusinessTasks.Base.RestApi
+{
+    /// <summary>
+    /// Feed of order intake: the IDs of sales documents whose type is flagged as standard order
+    /// intake.
+    /// </summary>
+    public class VerkaufAuftragseingang : IDataAccess
+    {
+        public VerkaufAuftragseingang() : base()
+        {
+            this.sTypeName = "VerkaufAuftragseingang";
+        }
+        public override string gsGetSummary()
+        {
+            var vbFeld = "Verkauf-Auftragseingang mit definierten Filtern/Datensatzberechtigungen";
+            return vbFeld;
+        }
+
+        public override DataAccessMethods.wfEnumConnectionDataTypes goGetConfigDataType()
+        {
+            DataAccessMethods.wfEnumConnectionDataTypes vbPrüfen = DataAccessMethods.wfEnumConnectionDataTypes.SalesInputJournal;
+            var vbFeld = vbPrüfen;
+            return vbFeld;
+        }
+
+        protected override Recordset oGetRecordset(ClientInfo oClientInfo, DynamicObject oConnectionConfig, QueryParams oQueryParams)
+        {
+
+            try
+            {
+                var sClause = "";
+                // A header-only request uses a clause that matches no row, returning columns only.
+                if (oQueryParams.bHeaderOnly)
+                    sClause = "1=2";
+                else
+                    sClause = sGetClause(oClientInfo, oConnectionConfig);
+                var SQLFields = @" so.OrderID AS FK_BelegID " + StringFunctions.vbCrLf();
+
+                var vbFeld2 = " tdSalesOrders so WITH (NOLOCK) " + StringFunctions.vbCrLf()
+                                  + @" INNER JOIN tdSalesOrderTypes sot WITH (NOLOCK) ON so.OrderType=sot.OrderType ";
+
+                //Eindeutige Kombination aus fixen Werten
+                var sOrderClause = "so.OrderID";
+                var vbFeld3 = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(SQLFields, vbFeld2, sClause, "", sOrderClause, oQueryParams));
+
+                return vbFeld3;
+            }
+            catch (Exception ex)
+            {
+                oClientInfo.LogSysEvent("API", "VerkaufAuftragseingang oGetRecordset", ex);
+                // Failures are logged and return null rather than an empty result.
+                return null;
+            }
+        }
+
+        /// <summary>
+        /// A missing or inactive config gives "1=2"; otherwise the division filter and the
+        /// order-intake bit are combined with AND.
+        /// </summary>
+        private string sGetClause(ClientInfo oClientInfo, DynamicObject oConnectionConfig)
+        {
+
+            string vbPrüfen = "";
+            if ((oConnectionConfig == null))
+            {
+                vbPrüfen = "1=2";
+            }
+            else if (oConnectionConfig.get_bProp("Active", false) == true)
+            {
+                // Mandanten einschränken
+                if (oConnectionConfig.get_lProp("DivisionID", 0) > 0)
+                    vbPrüfen = DataTools.gsClauseAnd(vbPrüfen, "(so.DivisionNr=" + oConnectionConfig.get_lProp("DivisionID", 0) + ")");
+
+                //Standardauftragseingang
+                vbPrüfen = DataTools.gsClauseAnd(vbPrüfen, "(sot.StateOutput&1 <> 0)");
+            }
+            else
+            {
+                vbPrüfen = "1=2";
+            }
+
+            var vbFeld = vbPrüfen;
+            return vbFeld;
+        }
+    }
+}

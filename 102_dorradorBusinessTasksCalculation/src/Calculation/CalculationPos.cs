@@ -1,0 +1,58 @@
+using System;
+using dorrador.Sys.Common;
+using dorrador.Sys.Common.Authorization;
+using dorrador.Sys.Data;
+using dorrador.Sys.Main;
+using dorrador.Sys.Tools;
+using dorrador.Sys.UI.Controls.Base;
+using dorrador.Sys.UI.Tools;
+using dorrador.BusinessTasks.Manufacturing.ProductionOrders;
+using dorrador.Sys.Settings;
+
+namespace dorrador.BusinessTasks.Calculation.Calculation
+{
+	public class CalculationPos	{
+		public DynamicObject	oMembers;
+		public Collection		oDetails;
+		public CalculationPos()
+		{
+			oMembers	= new DynamicObject();
+			oDetails	= new Collection();
+		}
+
+		//-----------------------------------------------------------------------------------
+		public CalculationPosDetails oDetail(CalculationObject oObject, int lCostTypeID)
+		{
+		    // A failed lookup for a missing key lands in the catch, which creates and adds the
+		    // detail, so each key is built at most once.
+		    try
+		    {
+				return ((CalculationPosDetails)(oDetails[oObject.sEntityID + "_" + oObject.sEntitySubType + "_" + oObject.sRecordID + "_" + lCostTypeID.ToString() + "_0"]));
+			}
+			catch(Exception)
+			{
+			    CalculationPosDetails o		= new CalculationPosDetails(oObject, lCostTypeID);
+			    oDetails.Add(o, oObject.sEntityID + "_" + oObject.sEntitySubType + "_" + oObject.sRecordID + "_" + lCostTypeID.ToString() + "_0");
+			    return o;
+			}
+		}
+
+		//-----------------------------------------------------------------------------------
+		public CalculationPosDetails oDetail(CalculationObject oObject, int lCostTypeID, int lRessourceID)
+		{
+		    try
+		    {
+				return ((CalculationPosDetails)(oDetails[oObject.sEntityID + "_" + oObject.sEntitySubType + "_" + oObject.sRecordID + "_" + lCostTypeID.ToString() + "_" + lRessourceID.ToString()]));
+			}
+			catch(Exception)
+			{
+			    // The created detail keeps lRessourceID 0 even though the key carries the
+			    // resource.
+			    CalculationPosDetails o		= new CalculationPosDetails(oObject, lCostTypeID);
+			    oDetails.Add(o, oObject.sEntityID + "_" + oObject.sEntitySubType + "_" + oObject.sRecordID + "_" + lCostTypeID.ToString() + "_" + lRessourceID.ToString());
+			    return o;
+			}
+		}
+
+	}
+}

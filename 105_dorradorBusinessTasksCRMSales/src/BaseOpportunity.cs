@@ -1,0 +1,68 @@
+using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
+using dorrador.Sys.Data;
+using dorrador.Sys.Main;
+using dorrador.Sys.Tools;
+using dorrador.Sys.Xml;
+
+namespace dorrador.BusinessTasks.CRM.Sales
+{
+	public class BaseOpportunity : dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.IBaseUpdate
+	{
+		bool dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.IBaseUpdate.gbBaseUpdate(dorrador.Sys.Data.ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate)
+		{
+			string text;
+			// An update carries the record ID, but a newly inserted record only has sNewRecordID,
+			// so fall back to it.
+			int num = DataTypeFunctions.glCInt(oUpdate.sRecordID);
+			if (num == 0)
+			{
+				num = DataTypeFunctions.glCInt(oUpdate.sNewRecordID);
+			}
+			dorrador.Sys.Xml.XmlDocument xmlDocument = new dorrador.Sys.Xml.XmlDocument();
+			xmlDocument.loadXML(oUpdate.sXmlNewValues);
+			dorrador.Sys.Xml.XmlNode xmlNode = xmlDocument.selectSingleNode("//*/txtXmlMasterPage3/DlgParams");
+			if (xmlNode != null)
+			{
+				foreach (dorrador.Sys.Xml.XmlNode xmlNode2 in (System.Collections.IEnumerable)xmlNode.childNodes())
+				{
+					// Child nodes named txtPrice_<n> carry one competitor's price; the competitor
+					// ID starts at position 10, after "txtPrice_". Example: "txtPrice_42" gives
+					// competitor 42.
+					if (StringFunctions.Left(xmlNode2.nodeName, 8) == "txtPrice")
+					{
+						int num2 = DataTypeFunctions.glCInt(StringFunctions.Mid(xmlNode2.nodeName, 10));
+						string price = xmlNode2.text;
+						// The GetOrder and memo nodes share the same numeric suffix as the price
+						// node, so all three describe one competitor row.
+						dorrador.Sys.Xml.XmlNode xmlNode3 = xmlNode.selectSingleNode("//*/GetOrder_" + num2);
+						bool flag = DataTypeFunctions.gbCBool(xmlNode3.text);
+						xmlNode3 = xmlNode.selectSingleNode("//*/txtMemoText_" + num2);
+						text = xmlNode3.text;
+						// GetOrder is stored as 0 or the integer form of true, matching the -1
+						// convention used for flags elsewhere.
+						string text2 = "CompetitorPrice=" + DataTypeFunctions.Str(DataTypeFunctions.gcCCur(price));
+						text2 = text2 + ",GetOrder=" + DataTypeFunctions.glCInt(flag);
+						string where = "CompetitorID=" + num2 + " AND OpportunityID=" + num;
+						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdOpportunityCompetitors", text2, where);
+						dorrador.Sys.Data.DataMethods2.gbUpdateMemo(oClientInfo, "tdOpportunityCompetitors", "MemoText", text, where);
+					}
+				}
+			}
+			// Only when enabled: a completed opportunity also closes its linked order, if it has
+			// one.
+			if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOrderOnOpp", false, 0, 0))
+			{
+				int num3 = DataMethods.glGetDBValue(oClientInfo, "Completed", "tdSalesOpportunities", "OpportunityID=" + num, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+				if (num3 != 0)
+				{
+					int num4 = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOpportunities", "OpportunityID=" + num, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+					if (num4 != 0)
+					{
+						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderCompleted=-1", "OrderID=" + num4);
+					}
+				}
+			}
+			return true;
+		}
+	}
+}

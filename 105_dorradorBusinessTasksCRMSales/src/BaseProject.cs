@@ -1,0 +1,182 @@
+using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
+using dorrador.Sys.Data;
+using dorrador.Sys.Main;
+using dorrador.Sys.Tools;
+using dorrador.Sys.Xml;
+
+namespace dorrador.BusinessTasks.CRM.Sales
+{
+	public class BaseProject : dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.IBaseUpdate
+	{
+		/// <summary>
+		/// When the project's customer changes, copies address attribute values that are defined
+		/// for both entity 1000 and entity 6100 onto the project.
+		/// </summary>
+		private void mHandleProjectAttributes(dorrador.Sys.Data.ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate, int lProjectID)
+		{
+			if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "CopyAddressAttributesToProject", false, 0, 0))
+			{
+				int num = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(oUpdate.sXmlOrigValues, "//txtCustomerID", ""));
+				int num2 = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(oUpdate.sXmlNewValues, "//txtCustomerID", ""));
+				// Runs only on a customer change, so re-saving with the same customer leaves
+				// manually edited project attributes alone.
+				if (num2 != num)
+				{
+					int num3 = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + num2, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+					if (num3 != 0)
+					{
+						Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributes", "AttributeName IN (SELECT at1.AttributeName FROM tdAttributeTargets at1 INNER JOIN tdAttributeTargets at2 ON at1.AttributeName=at2.AttributeName AND at1.AttributeEntity=1000 AND at2.AttributeEntity=6100)", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+						while (!recordset.EOF)
+						{
+							string text = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + recordset.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=1000 AND RecordID=" + num3, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+							// The project's attribute row is created only when there is a value to
+							// write; the update below then writes the value, or an empty one that
+							// clears the attribute.
+							if (!string.IsNullOrEmpty(text))
+							{
+								if (!DataMethods.gbDBExists(oClientInfo, "*", "tdAttributeValues", "EntityID=6100 AND RecordID=" + lProjectID, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault))
+								{
+									dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAttributeValues(EntityID,RecordID)" + "VALUES(6100," + lProjectID + ")");
+								}
+							}
+							dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdAttributeValues", "Attr_" + recordset.get_Item("AttributeName").sValue + "=" + dorrador.Sys.Data.Extensions.gs2Sql(text), "EntityID=6100 AND RecordID=" + lProjectID);
+							recordset.MoveNext();
+						}
+					}
+				}
+			}
+		}
+
+		/// <summary>
+		/// For a project created as a copy, copies every project attribute value from the source
+		/// project.
+		/// </summary>
+		private void mCopyProjectAttributes(dorrador.Sys.Data.ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate, int lProjectID)
+		{
+			if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "Projects_CopyAttributes", false, 0, 0))
+			{
+				// A zero copy source means the project was not copied, so nothing is done.
+				int num = DataTypeFunctions.glCInt(oUpdate.sCopySourceID);
+				if (num != 0)
+				{
+					Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributes", "AttributeName IN (SELECT AttributeName FROM tdAttributeTargets WHERE AttributeEntity=6100)", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+					while (!recordset.EOF)
+					{
+						string text = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + recordset.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=6100 AND RecordID=" + num, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+						if (!string.IsNullOrEmpty(text))
+						{
+							if (!DataMethods.gbDBExists(oClientInfo, "*", "tdAttributeValues", "EntityID=6100 AND RecordID=" + lProjectID, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault))
+							{
+								dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAttributeValues(EntityID,RecordID)" + "VALUES(6100," + lProjectID + ")");
+							}
+						}
+						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdAttributeValues", "Attr_" + recordset.get_Item("AttributeName").sValue + "=" + dorrador.Sys.Data.Extensions.gs2Sql(text), "EntityID=6100 AND RecordID=" + lProjectID);
+						recordset.MoveNext();
+					}
+				}
+			}
+		}
+
+		/// <summary>
+		/// For a copied project, duplicates the source project's order positions under the new
+		/// project.
+		/// </summary>
+		private void mCopyProjectOrderPos(dorrador.Sys.Data.ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate, int lProjectID)
+		{
+			if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "Projects_CopyProjectOrderPos", false, 0, 0))
+			{
+				int num = DataTypeFunctions.glCInt(oUpdate.sCopySourceID);
+				if (num != 0)
+				{
+					Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProjectOrderPos", "ProjectID= " + num, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+					while (!recordset.EOF)
+					{
+						DynamicObject dynamicObject = new DynamicObject();
+						DynamicObjectTools.gbInit(dynamicObject, recordset);
+						// Each copy gets a fresh position ID and is reset to uncalculated and
+						// unlinked to any order, so it does not point at the source project's
+						// orders.
+						dynamicObject.set_Prop("ProjectOrderPosID", RecordID.glGetNextRecordID(oClientInfo, "tdProjectOrderPos"));
+						dynamicObject.set_Prop("ProjectID", lProjectID);
+						dynamicObject.set_Prop("IsCalculated", 0);
+						dynamicObject.set_Prop("OrderID", 0);
+						string text = "";
+						string text2 = "";
+						DynamicObjectTools.gbBuildInsertExpression(oClientInfo, dynamicObject, recordset, "", ref text, ref text2);
+						string text3 = "INSERT INTO tdProjectOrderPos(" + text + ") VALUES (" + text2 + ")";
+						dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, text3);
+						recordset.MoveNext();
+					}
+				}
+			}
+		}
+
+		/// <summary>
+		/// Runs after a project is saved: copies attributes and order positions first, then, only
+		/// if the project is completed, closes its opportunities and offers.
+		/// </summary>
+		bool dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.IBaseUpdate.gbBaseUpdate(dorrador.Sys.Data.ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate)
+		{
+			int num2 = DataTypeFunctions.glCInt(oUpdate.sRecordID);
+			if (num2 == 0)
+			{
+				num2 = DataTypeFunctions.glCInt(oUpdate.sNewRecordID);
+			}
+			this.mHandleProjectAttributes(oClientInfo, oUpdate, num2);
+			this.mCopyProjectAttributes(oClientInfo, oUpdate, num2);
+			this.mCopyProjectOrderPos(oClientInfo, oUpdate, num2);
+			bool isCompleted = DataMethods.gbGetDBValue(oClientInfo, "IsCompleted", "tdProjects", "ProjectID=" + num2, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+			if (!isCompleted)
+			{
+				return true;
+			}
+			// This setting is the Completed value written to opportunities; zero means
+			// opportunities are left open.
+			int num3 = GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOppsOnProject", null, 0, 0);
+			bool flag = GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOffersOnProject", false, 0, 0);
+			DynamicObject dynamicObject = new DynamicObject();
+			dynamicObject.set_Prop("RecordID", num2);
+			dynamicObject.set_Prop("ProjectCompleted", isCompleted);
+			dynamicObject.set_Prop("SetOppCompleted", num3);
+			dynamicObject.set_Prop("SetOfferCompleted", flag);
+			// Event handlers may change the completion values before they are applied; the values
+			// read back afterwards are the ones that take effect.
+			SysEvents.gbRaiseBeforeEventObject(oClientInfo, "CRMSalesProjectsUpdate", "HandleCompleted", "", dynamicObject);
+			isCompleted = dynamicObject.get_bProp("ProjectCompleted", false);
+			num3 = dynamicObject.get_lProp("SetOppCompleted", 0);
+			bool bProp = dynamicObject.get_bProp("SetOfferCompleted", false);
+			// Nothing is left to complete once the handlers have cleared both options.
+			if (num3 == 0 && !bProp)
+			{
+				return true;
+			}
+			if (num3 != 0)
+			{
+				string where = "ProjectID=" + num2 + " AND Completed=0";
+				dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOpportunities", "Completed=" + num3, where);
+				where = "Completed=0 AND ISNULL(ProjectID,0)=0 AND " + " EXISTS(SELECT * FROM tdSalesOrders WHERE tdSalesOrders.ProjectID=" + num2 + " AND tdSalesOpportunities.OrderID=tdSalesOrders.OrderID)";
+				dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOpportunities", "Completed=" + num3, where);
+			}
+			if (bProp)
+			{
+				// num3 is reused here for the per-order opportunity setting, which replaces the
+				// project-level value.
+				num3 = GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOppOnOrder", null, 0, 0);
+				// Only offer types that are neither state output nor planning operations are
+				// marked completed.
+				FastRecordset fastRecordset = DataMethods.gfrsGetFastRecordset(oClientInfo, "so.OrderID", "tdSalesOrders so  INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType", "so.ProjectID=" + num2 + " AND sot.IsOffer=-1 AND " + "sot.StateOutput=0 AND sot.PlanningOperation=0", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+				while (!fastRecordset.EOF)
+				{
+					dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderCompleted=-1", "OrderID=" + fastRecordset[0].lValue);
+					if (num3 != 0)
+					{
+						string where2 = "OrderID=" + fastRecordset[0].lValue + " AND Completed=0";
+						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOpportunities", "Completed=" + num3, where2);
+					}
+					fastRecordset.MoveNext();
+				}
+			}
+			return true;
+		}
+	}
+}

@@ -1,0 +1,98 @@
+using dorrador.BusinessTasks.Purchase.Orders;
+using dorrador.Sys.Data;
+using dorrador.Sys.Main;
+using dorrador.Sys.Tools;
+using System;
+
+namespace dorrador.BusinessTasks.CRM.Sales
+{
+	/// <summary>
+	/// After a purchase order is saved, creates or updates one CRM contact entry that refers to it.
+	/// </summary>
+	public class EventPurchaseOrderSave : ISysEvents2
+	{
+		public void OnAfter(dorrador.Sys.Data.ClientInfo oClientInfo, string sPublisher, string sEventName, string sParams, object oParam, ref bool bError, ref string sMsg)
+		{
+			PurchaseOrder purchaseOrder = (PurchaseOrder)oParam;
+			// sParams must parse to true; otherwise no contact is logged.
+			bool flag = DataTypeFunctions.gbCBool(sParams);
+			if (!flag)
+			{
+				return;
+			}
+			if (!GeneralProperties.gbGetGeneralProperty(oClientInfo, "CRMOrderContactCreate", false, 0, 0))
+			{
+				return;
+			}
+			int num2 = purchaseOrder.lOrderID;
+			string where = "AddressID=" + purchaseOrder.oMember.get_lProp("AddressID", 0) + " AND ReferenceType='PurchaseOrders' AND ReferenceID=" + num2;
+			// The lowest matching contact ID is reused, so re-saving an order updates the same
+			// entry instead of adding duplicates.
+			int num3 = DataMethods.glGetDBValue(oClientInfo, "MIN(ContactID)", "tdSalesContacts", where, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+			SalesContact salesContact;
+			if (num3 != 0)
+			{
+				salesContact = new SalesContact();
+				// If that contact cannot be loaded, a new one is started. It gets no address or
+				// reference, so a later save will not find it again.
+				if (!salesContact.gbLoad(oClientInfo, num3))
+				{
+					salesContact.gbNew(oClientInfo);
+				}
+				salesContact.oMember.set_Prop("ChangeDate", DateTime.Now);
+				salesContact.oMember.set_Prop("ChangeUser", oClientInfo.oClientProperties.sCurrentUser);
+			}
+			else
+			{
+				salesContact = new SalesContact();
+				salesContact.gbNew(oClientInfo);
+				salesContact.oMember.set_Prop("AddressID", purchaseOrder.oMember.get_lProp("AddressID", 0));
+				salesContact.oMember.set_Prop("ReferenceID", purchaseOrder.lOrderID);
+				salesContact.oMember.set_Prop("ReferenceType", "PurchaseOrders");
+			}
+			salesContact.oMember.set_Prop("ContactPartner", purchaseOrder.oMember.get_lProp("ContactID", 0));
+			// A missing order date falls back to DateTime ticks 0.
+			salesContact.oMember.set_Prop("ContactDate", purchaseOrder.oMember.get_dtProp("OrderDate", new DateTime(0L)));
+			string text = purchaseOrder.oMember.get_sProp("UserName", "");
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(text))
+			{
+				text = oClientInfo.oClientProperties.sCurrentUser;
+			}
+			salesContact.oMember.set_Prop("UserName", text);
+			salesContact.oMember.set_Prop("ContactType", GeneralProperties.glGetGeneralProperty(oClientInfo, "CRMOrderContactType", null, 0, 0));
+			salesContact.oMember.set_Prop("ContactTopic", GeneralProperties.glGetGeneralProperty(oClientInfo, "CRMOrderContactTopic", null, 0, 0));
+			salesContact.oMember.set_Prop("ContactResult", GeneralProperties.glGetGeneralProperty(oClientInfo, "CRMOrderContactResult", null, 0, 0));
+			string text2 = GeneralProperties.gsGetGeneralProperty(oClientInfo, "CRMOrderContactText", null, 0, 0);
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(text2))
+			{
+				// Default text "$2 $1" puts the order type description before the order number; $3
+				// adds the reference text.
+				text2 = "$2 $1";
+			}
+			text2 = StringFunctions.Replace(text2, "$1", purchaseOrder.oMember.get_sProp("OrderNumber", ""), true);
+			text2 = StringFunctions.Replace(text2, "$2", purchaseOrder.oMember.get_sProp("OrderTypeDesc", ""), true);
+			text2 = StringFunctions.Replace(text2, "$3", purchaseOrder.oMember.get_sProp("ReferenceText", ""), true);
+			// The short description keeps the first 100 characters; the full text goes into
+			// ContactDescText.
+			salesContact.oMember.set_Prop("ContactDesc", StringFunctions.Left(text2, 100));
+			salesContact.oMember.set_Prop("ContactDescText", text2);
+			salesContact.oMember.set_Prop("ProjectID", purchaseOrder.oMember.get_lProp("ProjectID", 0));
+			// A failed save is swallowed so that logging the contact never breaks the order save.
+			try
+			{
+				salesContact.glSave(oClientInfo);
+			}
+			catch
+			{
+			}
+		}
+
+		public void OnBefore(dorrador.Sys.Data.ClientInfo oClientInfo, string sPublisher, string sEventName, string sParams, object oParam, ref bool bCancel, ref string sMsg)
+		{
+		}
+
+		public void OnInfo(dorrador.Sys.Data.ClientInfo oClientInfo, string sPublisher, string sEventName, string sParams, object oParam, ref string sMsg)
+		{
+		}
+	}
+}

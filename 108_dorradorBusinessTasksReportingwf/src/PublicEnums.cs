@@ -1,0 +1,66 @@
+using dorrador.Sys.Bases;
+using dorrador.Sys.CustomControls;
+using dorrador.Sys.Data;
+using dorrador.Sys.Files;
+using dorrador.Sys.Log;
+using dorrador.Sys.Main;
+using dorrador.Sys.Multilingual;
+using dorrador.Sys.Permissions;
+using dorrador.Sys.Process;
+using dorrador.Sys.Security;
+using dorrador.Sys.Signature;
+using dorrador.Sys.Tools;
+namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
+{
+	public class PublicEnums
+	{
+		/// <summary>
+		/// Alignment (how is the content aligned?)
+		/// </summary>
+		public enum wfEnumAligns
+		{
+			wfAlignLeft,
+			wfAlignCenter,
+			wfAlignRight,
+		}
+		
+		/// <summary>
+		/// Types of info strings of a report
+		/// </summary>
+		public enum wfEnumRptInfoStrings
+		{
+			wfRptInfoNoData,
+			wfRptInfoGroupTitle,
+		}
+		
+		/// <summary>
+		/// Different types of styles
+		/// </summary>
+		public enum wfEnumStyles
+		{
+			wfStyleBold = 1,
+			wfStyleNoWrap = 2,
+			wfStyleNullCurr = 4,
+			wfStyleHidden = 8,
+			wfStyle0Curr = 16,
+			wfStyleDateTime = 32,
+			wfStyleCarrier = 64,
+			wfStyleRunning = 128,
+			wfStyleDateNoYear = 256,
+			wfStyleOptional = 512,
+			wfStyleNoNumberFormat = 1024,
+			wfStyleDateTimeShort = 2048,
+			wfStyleHTMLExport = 4096
+		}
+
+		/// <summary>
+		/// Vertical alignments
+		/// </summary>
+		public enum wfEnumVAligns
+		{
+			wfVAlignMiddle,
+			wfVAlignTop,
+			wfVAlignBottom,
+		}
+	}
+}

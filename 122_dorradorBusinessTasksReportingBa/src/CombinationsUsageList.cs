@@ -1,0 +1,142 @@
+using System;
+using dorrador.Sys.Data;
+using dorrador.Sys.Main;
+using dorrador.Sys.Permissions;
+using dorrador.Sys.Xml;
+using dorrador.Sys.Tools;
+
+namespace dorrador.BusinessTasks.Reporting.BaseLists
+{
+	public class CombinationsUsageList : wfIRptInterface.IRptInterface
+	{
+
+		string wfIRptInterface.IRptInterface.gsGetRptCaption(ClientInfo oClientInfo, string sParams)
+		{
+			string functionReturnValue = Dictionary.gsTranslate(oClientInfo, "Handelsset-Nachweis");
+			return functionReturnValue;
+		}
+
+		string dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.gsGetRptInfoString(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
+		{
+			string functionReturnValue = "";
+			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfEnumRptUserSelectionString)
+			{
+				int lProductID;
+				int.TryParse(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""), out lProductID);
+				Recordset oRS = DataMethods.grsGetDBRecordset(oClientInfo, "ProductNumber,Matchcode", "tdProducts", "ProductID=" + lProductID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfEnumUseDefaultDataSource);
+				if (oRS.EOF == false)
+				{
+					string[] vntArray = new string[] { "Artikelnummer", "Kurzbezeichnung" };
+					Dictionary.gbTranslateArray(oClientInfo, ref vntArray);
+					functionReturnValue = vntArray[0] + ": " + oRS.get_Fields("ProductNumber").sValue + " $entityProducts$; " + vntArray[1] + ": " + oRS.get_Fields("Matchcode").sValue;
+					oRS = null;
+				}
+			}
+			if (functionReturnValue.bIsNotNullOrEmpty() == true)
+				return functionReturnValue;
+			else
+				return "";
+		}
+
+		wfIRptInterface.clsRptHeader dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptHeader(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams)
+		{
+			wfIRptInterface.clsRptHeader functionReturnValue = new wfIRptInterface.clsRptHeader();
+			functionReturnValue.gAddItem("100", "Artikelnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+			functionReturnValue.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+			functionReturnValue.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+			functionReturnValue.gAddItem("100", "Einheit", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+			functionReturnValue.gbTranslateDescriptions(oClientInfo);
+			return functionReturnValue;
+		}
+
+		Recordset wfIRptInterface.IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
+		{
+			Recordset rs;
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfEnumSmallPageSize);
+			string sClause;
+			string sOrder;
+			string sSQL = "SELECT pc.SubProductID AS RptGroupValue, pm.ProductID AS EntityProducts, pm.ProductNumber, pm.Matchcode, pc.Quantity, pc.Unit FROM tdProductTypes pt INNER JOIN tdProducts pm ON pt.ProductTypeID = pm.ProductType INNER JOIN tdProductCombinations pc ON pm.ProductID = pc.MainProductID INNER JOIN tdProducts sp ON pc.SubProductID = sp.ProductID";
+			sClause = msGetClause(oClientInfo, sParams);
+			if (sClause.bIsNotNullOrEmpty() == true)
+				sSQL += " WHERE " + sClause;
+			sOrder = msSafeOrder(XmlFunctions.gsGetXMLText(sParams, "cboOrder", ""));
+			sSQL += " ORDER BY sp." + sOrder + ",RptGroupValue,pm." + sOrder + ", pm.ProductID";
+			rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL);
+			return rs;
+		}
+
+
+		wfIRptInterface.clsRptFooter wfIRptInterface.IRptInterface.goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
+		{
+			return null;
+		}
+
+		wfIRptInterface.clsRptFooter wfIRptInterface.IRptInterface.goGetRptGroupFooter(ClientInfo oClientInfo, string sParams, object vntGroupValue)
+		{
+			return null;
+		}
+
+		int wfIRptInterface.IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
+		{
+			int lCount;
+			int lPageSize;
+			string sClause = msGetClause(oClientInfo, sParams);
+			lCount = DataMethods.glGetDBCount(oClientInfo, "tdProductTypes pt INNER JOIN tdProducts pm ON pt.ProductTypeID = pm.ProductType INNER JOIN tdProductCombinations pc ON pm.ProductID = pc.MainProductID INNER JOIN tdProducts sp ON pc.SubProductID = sp.ProductID", msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfEnumUseDefaultDataSource);
+			if (lCount > 0)
+			{
+				lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfEnumSmallPageSize);
+				return (lCount - 1) / lPageSize + 1;
+			}
+			else
+				return 0;
+		}
+
+		private string msGetClause(ClientInfo oClientInfo, string sParams)
+		{
+			string sClause;
+			string sSearch;
+			string sWhereClause;
+			sClause = "pt.IsCombination = -1";
+
+			sSearch = StringFunctions.Replace(XmlFunctions.gsGetXMLText(sParams, "FilterClause", ""), "tdProducts.", "sp.");
+			sClause = DataTools.gsClauseAnd(sClause, sSearch);
+			sWhereClause = "txtProductFromExt:sp.ProductNumber>='$1';txtProductToExt:sp.ProductNumber<='$1';txtMatchcodeFrom:sp.Matchcode>='$1';txtMatchcodeTo:sp.Matchcode<='$1'";
+			sClause = DataTools.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sWhereClause, sParams));
+			string sValue = XmlFunctions.gsGetXMLText(sParams, "cboProductGroup", "");
+			if (sValue.bIsNotNullOrEmpty() == true)
+			{
+				if (XmlFunctions.gsGetXMLText(sParams, "chkSubProductGroups", "").bIsNullOrEmpty() == true)
+					sClause = DataTools.gsClauseAnd(sClause, "sp.ProductGroup=" + sValue.gs2Sql());
+				else
+				{
+					string sGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sValue.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfEnumUseDefaultDataSource);
+					if (sGroupTree.bIsNotNullOrEmpty() == true)
+						sClause = DataTools.gsClauseAnd(sClause, "sp.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sGroupTree + "%").gs2Sql() + ")");
+					else
+						sClause = DataTools.gsClauseAnd(sClause, "sp.ProductGroup=" + sValue.gs2Sql());
+				}
+			}
+
+			string sEntityClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Products", "");
+			if (sEntityClause.bIsNotNullOrEmpty() == true)
+			{
+				sEntityClause = StringFunctions.Replace(sEntityClause, "tdProducts.", "pm.", false);
+				sClause = DataTools.gsClauseAnd(sClause, sEntityClause);
+			}
+
+			return sClause;
+		}
+
+		private static string msSafeOrder(string sOrder)
+		{
+			if (sOrder == null)
+				return "";
+			foreach (char c in sOrder)
+			{
+				if (!(char.IsLetterOrDigit(c) || c == '_' || c == '.' || c == ',' || c == ' '))
+					return "";
+			}
+			return sOrder;
+		}
+	}
+}

@@ -1,0 +1,157 @@
+using global::System;
+using dorrador.Sys.Data;
+
+namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
+{
+    public class SalesVisitsList : dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface
+    {
+        private string sAttrFields;
+        private string sAttrTables;
+
+        string dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.gsGetRptCaption(
+          dorrador.Sys.Data.ClientInfo oClientInfo,
+          string sParams)
+        {
+            return dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Besuchsliste");
+        }
+
+        string dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.gsGetRptInfoString(
+          dorrador.Sys.Data.ClientInfo oClientInfo,
+          string sParams,
+          dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
+        {
+            return "";
+        }
+
+        dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptHeader(
+          dorrador.Sys.Data.ClientInfo oClientInfo,
+          string sParams)
+        {
+            dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader clsRptHeader = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader();
+            clsRptHeader.gAddItem("70", "Datum", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            clsRptHeader.gAddItem("100", "Beschreibung", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            clsRptHeader.gAddItem("100", "Thema", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            clsRptHeader.gAddItem("200", "Text", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            clsRptHeader.gAddItem("100", "Kontaktart", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            clsRptHeader.gAddItem("100", "Vertreter", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            clsRptHeader.gAddItem("100", "Ergebnis", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            clsRptHeader.gAddItem("100", "Adresse", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft, "", 512);
+            clsRptHeader.gAddItem("100", "Ansprechpartner", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft, "", 512);
+            dorrador.BusinessTasks.Reporting.wfIRptInterface.ReportingTools.gAddAttributeColumns(oClientInfo, 1000, clsRptHeader, true, "adr.AddressID", ref this.sAttrFields, ref this.sAttrTables);
+            clsRptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
+            return clsRptHeader;
+        }
+
+        dorrador.Sys.Data.Recordset dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.grsGetRptBody(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
+        {
+            string str1 = Convert.ToString(dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSelectionOnly));
+            string sFields = "SC.ContactID AS EntityVisits, " +
+                "SC.ContactDate AS Datum," +
+                " SC.ContactDesc AS Beschreibung, " +
+                " SCTO.TopicDesc AS Thema," +
+                " SC.ContactDescText AS Text," +
+                " SCTY.TypeDesc AS Kontaktart," +
+                " A.Matchcode AS Vertreter," +
+                " SCR.ResultDesc AS Ergebnis" +
+                ",adr.AddressID AS EntityAddresses, adr.Matchcode, c.ContactID AS EntityContacts, c.Matchcode ";
+            string str2 = sFields + this.sAttrFields;
+            string str3 = " tdSalesContacts AS SC LEFT JOIN tdSalesContactResults AS SCR ON SCR.ResultID = SC.ContactResult  INNER Join tdVisits V ON SC.ContactID = V.SalesContactID" + " LEFT OUTER JOIN tdSalesContactTopics SCTO ON SC.ContactTopic = SCTO.TopicID" + " LEFT OUTER JOIN tdAddresses A" + " RIGHT OUTER JOIN tdRepresentatives R ON A.AddressID = R.AddressID ON SC.RepresentativeID = R.RepresentativeID" + " LEFT OUTER JOIN tdSalesContactTypes SCTY ON SC.ContactType = SCTY.TypeID" + " LEFT JOIN tdAddresses adr ON adr.AddressID=sc.AddressID" + " LEFT JOIN tdContacts c ON c.ContactID=sc.ContactPartner " + this.sAttrTables;
+            string sClause = this.msGetClause(oClientInfo, sParams, "");
+            string gsGetXmlText = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+            return dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Convert.ToInt32(str1), str2, str3, sClause, "", gsGetXmlText, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.aclORREMOTE);
+        }
+
+        dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptFooter(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
+        {
+            return (dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter)null;
+        }
+
+        dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptGroupFooter(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, object vntGroupValue)
+        {
+            return (dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter)null;
+        }
+
+        int dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.glGetRptPageCount(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
+        {
+            string sClause = this.msGetClause(oClientInfo, sParams, "");
+            string str = " tdSalesContacts AS SC LEFT JOIN tdSalesContactResults SCR ON SCR.ResultID = SC.ContactResult  INNER Join tdVisits V ON SC.ContactID = V.SalesContactID" + " LEFT OUTER JOIN tdSalesContactTopics SCTO ON SC.ContactTopic = SCTO.TopicID" + " LEFT OUTER JOIN tdAddresses A" + " RIGHT OUTER JOIN tdRepresentatives R ON A.AddressID = R.AddressID ON SC.RepresentativeID = R.RepresentativeID" + " LEFT OUTER JOIN tdSalesContactTypes SCTY ON SC.ContactType = SCTY.TypeID" + " LEFT JOIN tdAddresses adr ON adr.AddressID=sc.AddressID " + this.sAttrTables;
+            int glDbCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, str, sClause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.aclORREMOTE);
+            if (glDbCount <= 0)
+                return 0;
+            int pageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSelectionOnly);
+            return checked((glDbCount - 1) / pageSize + 1);
+        }
+
+        private string msGetClause(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, string sTable = "")
+        {
+            string sClause1 = "";
+            string value = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateFrom");
+            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)value))
+            {
+                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)value);
+                sClause1 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, sTable + "SC.ContactDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)dtCDate));
+            }
+            string sText1 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateTo");
+            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sText1))
+            {
+                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sText1);
+                sClause1 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, sTable + "SC.ContactDate<=" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)dtCDate));
+            }
+            string sText2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtMatchcodeFrom", "");
+            string sClause2 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, "A.Matchcode>=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText2), sText2.bIsNotNullOrEmpty());
+            string sText3 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtMatchcodeTo", "");
+            string sClause3 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause2, "A.Matchcode<=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText3), sText3.bIsNotNullOrEmpty());
+            string sText4 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtVisitGroupID", "");
+            string sClause4 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause3, "adr.VisitGroupID=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText4), sText4.bIsNotNullOrEmpty());
+            string sText5 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboContactTopic", "");
+            string sClause5 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause4, "SC.ContactTopic=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText5), sText5.bIsNotNullOrEmpty());
+            string sText6 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboContactType", "");
+            string sClause6 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause5, "SC.ContactType=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText6), sText6.bIsNotNullOrEmpty());
+            string sText7 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboContactResult", "");
+            string sClause7 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause6, "SC.ContactResult=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText7), sText7.bIsNotNullOrEmpty());
+            int glCint1 = dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtRepresentativeID"));
+            string sClause8 = glCint1 == 0 ? sClause7 : dorrador.Sys.Data.DataTools.gsClauseAnd(sClause7, "SC.RepresentativeID=" + glCint1.ToString());
+            int glCint2 = dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtProductID"));
+            if (glCint2 != 0)
+                sClause8 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause8, "EXISTS ( SELECT ProductID FROM tdSalesContactProducts scp WHERE scp.SalesContactID=sc.ContactID AND scp.ProductID= " + glCint2.ToString() + ")");
+            string gsGetXmlText = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkIsPlanned");
+            string sClause9 = gsGetXmlText.bIsNotNullOrEmpty() ? dorrador.Sys.Data.DataTools.gsClauseAnd(sClause8, "V.IsPlanned=-1") : dorrador.Sys.Data.DataTools.gsClauseAnd(sClause8, " (V.IsPlanned Is NULL OR V.IsPlanned=0) ");
+            if (sClause9.bIsNotNullOrEmpty())
+                sClause9 += " AND SCTY.IsVisit=-1 ";
+            else
+                sClause9 += " SCTY.IsVisit=-1 ";
+            string sTo = dorrador.Sys.Tools.StringFunctions.Replace(
+            dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "AttributeClause", ""),
+                "tdAddresses.",
+                "adr.",
+                true);
+
+            string sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause9, sTo);
+            string entityPermissionClause1 = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses");
+            if (entityPermissionClause1.bIsNotNullOrEmpty())
+            {
+                string entityPermissionClause2 = dorrador.Sys.Tools.StringFunctions.Replace(entityPermissionClause1, "tdAddresses.", "adr.", true);
+                sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause10, entityPermissionClause2);
+            }
+            string entityPermissionClause3 = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Representatives");
+            if (entityPermissionClause3.bIsNotNullOrEmpty())
+            {
+                string entityPermissionClause2 = dorrador.Sys.Tools.StringFunctions.Replace(entityPermissionClause3, "tdRepresentatives.", "R.", true);
+                sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause10, entityPermissionClause2);
+            }
+            string entityPermissionClause4 = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "SalesContacts");
+            if (entityPermissionClause4.bIsNotNullOrEmpty())
+            {
+                string entityPermissionClause2 = dorrador.Sys.Tools.StringFunctions.Replace(entityPermissionClause4, "tdSalesContacts.", "sc.", true);
+                sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause10, entityPermissionClause2);
+            }
+            string entityPermissionClause5 = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Visits");
+            if (entityPermissionClause5.bIsNotNullOrEmpty())
+            {
+                string entityPermissionClause2 = dorrador.Sys.Tools.StringFunctions.Replace(entityPermissionClause5, "vwVisits.", "sc.", true);
+                sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause10, entityPermissionClause2);
+            }
+            return sClause10;
+        }
+    }
+}

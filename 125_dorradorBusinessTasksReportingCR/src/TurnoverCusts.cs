@@ -1,0 +1,535 @@
+namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
+{
+    public class TurnoverCusts : dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface
+    {
+        string dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.gsGetRptCaption(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams)
+        {
+            string str;
+            string str2;
+            string str3;
+            string str4;
+            str = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kundenumsätze nach Gebieten");
+            str2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboPeriodFrom", "");
+            str3 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboPeriodTo", "");
+            str4 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
+            str += dorrador.Sys.Main.Period.gsGetPeriodsCaption(oClientInfo, dorrador.Sys.Tools.DataTypeFunctions.glCInt(str2), dorrador.Sys.Tools.DataTypeFunctions.glCInt(str3));
+            if (str4 != "0")
+            {
+                str2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboComparePeriodFrom", "");
+                str3 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboComparePeriodTo", "");
+                str += "<BR>";
+                if (str4 == "1")
+                    str = (str + " ") + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "im Vergleich zu Istwerten");
+                else
+                    str = (str + " ") + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "im Vergleich zu Planwerten");
+                str += dorrador.Sys.Main.Period.gsGetPeriodsCaption(oClientInfo, dorrador.Sys.Tools.DataTypeFunctions.glCInt(str2), dorrador.Sys.Tools.DataTypeFunctions.glCInt(str3));
+            }
+            string str5 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCurrency", "");
+            string str6 = dorrador.Sys.Main.Currencies.gsCurrRateInfo(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod, str5);
+            str = str + " (" + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "in") + " " + str5;
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(str6))
+                str = (str + " - ") + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kurs") + ": " + str6;
+            return str + " )";
+        }
+
+        string dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.gsGetRptInfoString(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
+        {
+            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptRecordSource)
+            {
+                string str;
+                str = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "SalesDistrictDesc", "tdSalesDistricts", "SalesDistrictID=" + dorrador.Sys.Tools.DataTypeFunctions.glCInt(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString());
+                return "$EntitySalesDistricts$" + str;
+            }
+
+            return "";
+        }
+
+        dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptHeader(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams)
+        {
+            dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles nStyle = (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles)0;
+            bool flag = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
+            dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader clsRptHeader = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader();
+            if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
+            {
+                nStyle = (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles)8;
+            }
+            switch (dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0"))
+            {
+                case "0":
+                    if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
+                    {
+                        clsRptHeader.gAddItem("*", "Gebiet");
+                    }
+                    else
+                    {
+                        clsRptHeader.gAddItem("100", "Kundennummer");
+                        clsRptHeader.gAddItem("*", "Kurzbezeichnung");
+                        clsRptHeader.gAddItem("200", "Kundenvertreter", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)0, "", 512);
+                    }
+
+                    clsRptHeader.gAddItem("100", "Menge", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
+                    clsRptHeader.gAddItem("100", "Umsatz", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
+                    clsRptHeader.gAddItem("100", "Roherlös", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
+                    break;
+                case "1":
+                    if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
+                    {
+                        clsRptHeader.gAddItem("*", "Gebiet");
+                    }
+                    else
+                    {
+                        clsRptHeader.gAddItem("70", "KundenNr");
+                        clsRptHeader.gAddItem("*", "Kurzbezeichnung");
+                        clsRptHeader.gAddItem("200", "Kundenvertreter", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)0, "", 512);
+                    }
+
+                    clsRptHeader.gAddItem("70", "Menge", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
+                    clsRptHeader.gAddItem("70", "Vergl.Menge", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
+                    if (flag)
+                        clsRptHeader.gAddItem("60", "%", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
+                    clsRptHeader.gAddItem("70", "Umsatz", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
+                    clsRptHeader.gAddItem("70", "Vergl.Umsatz", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
+                    if (flag)
+                        clsRptHeader.gAddItem("60", "%", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
+
+                    clsRptHeader.gAddItem("70", "Roherlös", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
+                    clsRptHeader.gAddItem("70", "Vergl.Erlös", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
+                    if (flag)
+                        clsRptHeader.gAddItem("60", "%", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
+                    break;
+                case "2":
+                    if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
+                    {
+                        clsRptHeader.gAddItem("*", "Gebiet");
+                    }
+                    else
+                    {
+                        clsRptHeader.gAddItem("70", "KundenNr");
+                        clsRptHeader.gAddItem("*", "Kurzbezeichnung");
+                        clsRptHeader.gAddItem("200", "Kundenvertreter", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)0, "", 512);
+                    }
+
+                    clsRptHeader.gAddItem("70", "Menge", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
+                    clsRptHeader.gAddItem("70", "Planmenge", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
+                    if (flag)
+                        clsRptHeader.gAddItem("60", "%", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
+                    clsRptHeader.gAddItem("70", "Umsatz", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
+                    clsRptHeader.gAddItem("70", "Planumsatz", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
+                    if (flag)
+                        clsRptHeader.gAddItem("60", "%", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
+
+                    clsRptHeader.gAddItem("70", "Roherlös", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
+                    clsRptHeader.gAddItem("70", "Planerlös", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
+                    if (flag)
+                        clsRptHeader.gAddItem("60", "%", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
+                    break;
+            }
+
+            clsRptHeader.gbTranslateDescriptions(oClientInfo);
+            return clsRptHeader;
+        }
+
+        dorrador.Sys.Data.Recordset dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.grsGetRptBody(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
+        {
+            dorrador.Sys.Data.Recordset recordset;
+            int num;
+            string str;
+            string str2;
+            string sSQL = "";
+            num = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeRptBody);
+            str = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
+            str2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
+            string str3;
+            string str4;
+            string str5;
+            str3 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "CustomerNumber");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(str3 ?? "", "^[A-Za-z0-9_., ]+$"))
+                str3 = "CustomerNumber";
+            str4 = msGetCurrencyMultiplier(oClientInfo, sParams);
+            str5 = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1;cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
+            switch (str)
+            {
+                case "0":
+                    if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
+                    {
+                        sSQL = "SELECT  tdSalesDistricts.SalesDistrictDesc,  SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + str4 + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + str4 + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a, tdSalesDistricts WHERE (c.SalesDistrictID =tdSalesDistricts.SalesDistrictID) AND " + msGetClause(oClientInfo, sParams) + " GROUP BY c.SalesDistrictID, SalesDistrictDesc ORDER BY c.SalesDistrictID ";
+                    }
+                    else
+                    {
+                        sSQL = "SELECT  c.SalesDistrictID AS rptGroupSalesDistrictID,  c.CustomerID AS EntityCustomers, c.CustomerNumber, a.Matchcode, a2.Matchcode,  SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + str4 + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + str4 + ") AS SumRevenue FROM tdStatSalesCustomers AS s,  tdCustomers AS c LEFT JOIN tdRepresentatives r ON c.Representative=r.RepresentativeID LEFT JOIN tdAddresses a2 ON r.AddressID=a2.AddressID,  tdAddresses AS a WHERE " + msGetClause(oClientInfo, sParams) + " GROUP BY c.SalesDistrictID, c.CustomerID, c.CustomerNumber, a.Matchcode, a2.Matchcode ORDER BY c.SalesDistrictID, " + str3;
+                    }
+
+                    break;
+                case "1":
+                case "2":
+                    if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
+                    {
+                        sSQL = "SELECT tdSalesDistricts.SalesDistrictDesc,  SUM(s.Quantity) AS SumQuantity, SUM(b.Quantity) AS SumQuantityBudget,";
+                        switch (str2)
+                        {
+                            case "1":
+                                sSQL += " CASE SUM(b.Quantity) WHEN 0 THEN NULL ELSE (SUM(s.Quantity)*100)/SUM(b.Quantity) END AS CompQuantity,";
+                                break;
+                            case "2":
+                                sSQL += " CASE SUM(b.Quantity) WHEN 0 THEN NULL ELSE ((SUM(s.Quantity)-SUM(b.Quantity))*100)/SUM(b.Quantity) END AS CompQuantity,";
+                                break;
+                        }
+
+                        sSQL = sSQL + " CONVERT(Money, SUM(s.Turnover) " + str4 + ") AS SumTurnover, CONVERT(Money, SUM(b.Turnover) " + str4 + ") AS SumTurnoverBudget,";
+                        switch (str2)
+                        {
+                            case "1":
+                                sSQL += " CASE SUM(b.Turnover) WHEN 0 THEN NULL ELSE (SUM(s.Turnover)*100)/SUM(b.Turnover) END AS CompTurnover,";
+                                break;
+                            case "2":
+                                sSQL += " CASE SUM(b.Turnover) WHEN 0 THEN NULL ELSE ((SUM(s.Turnover)-SUM(b.Turnover))*100)/SUM(b.Turnover) END AS CompTurnover,";
+                                break;
+                        }
+
+                        sSQL = sSQL + " CONVERT(Money, SUM(s.Revenue) " + str4 + ") AS SumRevenue, CONVERT(Money, SUM(b.Revenue) " + str4 + ") AS SumRevenueBudget";
+                        switch (str2)
+                        {
+                            case "1":
+                                sSQL += ", CASE SUM(b.Revenue) WHEN 0 THEN NULL ELSE (SUM(s.Revenue)*100)/SUM(b.Revenue) END AS CompRevenue";
+                                break;
+                            case "2":
+                                sSQL += ", CASE SUM(b.Revenue) WHEN 0 THEN NULL ELSE ((SUM(s.Revenue)-SUM(b.Revenue))*100)/SUM(b.Revenue) END AS CompRevenue";
+                                break;
+                        }
+
+                        sSQL += " FROM (tdAddresses AS a INNER JOIN tdCustomers as c ON a.AddressID=c.AddressID) INNER JOIN (tdStatSalesCustomers AS s FULL OUTER JOIN tdStatSalesCustomers AS b ON (s.CustomerID=b.CustomerID AND s.DivisionNr=b.DivisionNr AND s.SalesPeriod=b.SalesPeriod";
+                        sSQL = dorrador.Sys.Data.DataTools.gsClauseAnd(sSQL, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(str5, sParams)) + ")) ON c.CustomerID=ISNULL(s.CustomerID, b.CustomerID), tdSalesDistricts  WHERE (c.SalesDistrictID =tdSalesDistricts.SalesDistrictID) AND " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: true) + " GROUP BY c.SalesDistrictID, SalesDistrictDesc  ORDER BY c.SalesDistrictID ";
+                    }
+                    else
+                    {
+                        sSQL = "SELECT  c.SalesDistrictID AS rptGroupSalesDistrictID,  c.CustomerID AS EntityCustomers, c.CustomerNumber, a.Matchcode, a2.Matchcode,  SUM(s.Quantity) AS SumQuantity, SUM(b.Quantity) AS SumQuantityBudget,";
+                        switch (str2)
+                        {
+                            case "1":
+                                sSQL += " CASE SUM(b.Quantity) WHEN 0 THEN NULL ELSE (SUM(s.Quantity)*100)/SUM(b.Quantity) END AS CompQuantity,";
+                                break;
+                            case "2":
+                                sSQL += " CASE SUM(b.Quantity) WHEN 0 THEN NULL ELSE ((SUM(s.Quantity)-SUM(b.Quantity))*100)/SUM(b.Quantity) END AS CompQuantity,";
+                                break;
+                        }
+
+                        sSQL = sSQL + " CONVERT(Money, SUM(s.Turnover) " + str4 + ") AS SumTurnover, CONVERT(Money, SUM(b.Turnover) " + str4 + ") AS SumTurnoverBudget,";
+                        switch (str2)
+                        {
+                            case "1":
+                                sSQL += " CASE SUM(b.Turnover) WHEN 0 THEN NULL ELSE (SUM(s.Turnover)*100)/SUM(b.Turnover) END AS CompTurnover,";
+                                break;
+                            case "2":
+                                sSQL += " CASE SUM(b.Turnover) WHEN 0 THEN NULL ELSE ((SUM(s.Turnover)-SUM(b.Turnover))*100)/SUM(b.Turnover) END AS CompTurnover,";
+                                break;
+                        }
+
+                        sSQL = sSQL + " CONVERT(Money, SUM(s.Revenue) " + str4 + ") AS SumRevenue, CONVERT(Money, SUM(b.Revenue) " + str4 + ") AS SumRevenueBudget";
+                        switch (str2)
+                        {
+                            case "1":
+                                sSQL += ", CASE SUM(b.Revenue) WHEN 0 THEN NULL ELSE (SUM(s.Revenue)*100)/SUM(b.Revenue) END AS CompRevenue";
+                                break;
+                            case "2":
+                                sSQL += ", CASE SUM(b.Revenue) WHEN 0 THEN NULL ELSE ((SUM(s.Revenue)-SUM(b.Revenue))*100)/SUM(b.Revenue) END AS CompRevenue";
+                                break;
+                        }
+
+                        sSQL += " FROM (tdAddresses AS a INNER JOIN tdCustomers as c ON a.AddressID=c.AddressID  LEFT JOIN tdRepresentatives r ON c.Representative=r.RepresentativeID LEFT JOIN tdAddresses a2 ON r.AddressID=a2.AddressID)  INNER JOIN (tdStatSalesCustomers AS s FULL OUTER JOIN tdStatSalesCustomers AS b ON (s.CustomerID=b.CustomerID AND s.DivisionNr=b.DivisionNr AND s.SalesPeriod=b.SalesPeriod";
+                        sSQL = dorrador.Sys.Data.DataTools.gsClauseAnd(sSQL, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(str5, sParams)) + ")) ON c.CustomerID=ISNULL(s.CustomerID, b.CustomerID) WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: true) + " GROUP BY c.SalesDistrictID, c.CustomerID, c.CustomerNumber, a.Matchcode, a2.Matchcode ORDER BY c.SalesDistrictID, " + str3;
+                    }
+
+                    break;
+                default:
+                    sSQL = "";
+                    break;
+            }
+
+            if (str == "2")
+            {
+                sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "b.Quantity", "b.QuantityBudget");
+                sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "b.Turnover", "b.TurnoverBudget");
+                sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "b.Revenue", "b.RevenueBudget");
+                sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "tdStatSalesCustomers AS b", "tdBudgetSalesCustomers AS b");
+            }
+
+            recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, num, sSQL);
+            return recordset;
+        }
+
+        dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptFooter(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
+        {
+            dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter clsRptFooter;
+            dorrador.Sys.Data.Recordset recordset;
+            dorrador.Sys.Data.Recordset recordset2 = null;
+            string str;
+            string str2;
+            string sSQL = "";
+            str = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
+            str2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
+            string str3;
+            str3 = msGetCurrencyMultiplier(oClientInfo, sParams);
+            sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + str3 + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + str3 + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a WHERE " + msGetClause(oClientInfo, sParams, bBody: false);
+            recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+            switch (str)
+            {
+                case "1":
+                    sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + str3 + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + str3 + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a  WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
+                    recordset2 = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+                    break;
+                case "2":
+                    sSQL = "SELECT SUM(QuantityBudget) AS SumQuantity, CONVERT(Money,SUM(TurnoverBudget) " + str3 + ") AS SumTurnover, CONVERT(Money,SUM(RevenueBudget) " + str3 + ") AS SumRevenue FROM tdBudgetSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
+                    recordset2 = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+                    break;
+            }
+
+            clsRptFooter = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter();
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
+            {
+                clsRptFooter.gAddItem("", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            }
+
+            clsRptFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
+            {
+                clsRptFooter.gAddItem("", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            }
+
+            if (mbQuantity(oClientInfo))
+            {
+                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumQuantity").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                if (str != "0")
+                {
+                    decimal sCompare = recordset2.get_Fields("SumQuantity").cValue;
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(sCompare, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                    if (str2 != "0")
+                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumQuantity").cValue, ref sCompare, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                }
+            }
+
+            clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumTurnover").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            if (str != "0")
+            {
+                decimal sCompare2 = recordset2.get_Fields("SumTurnover").cValue;
+                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumTurnover").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                if (str2 != "0")
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumTurnover").cValue, ref sCompare2, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            }
+
+            if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
+            {
+                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumRevenue").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                if (str != "0")
+                {
+                    decimal sCompare3 = recordset2.get_Fields("SumRevenue").cValue;
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumRevenue").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                    if (str2 != "0")
+                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                }
+            }
+
+            return clsRptFooter;
+        }
+
+        int dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.glGetRptPageCount(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
+        {
+            int num;
+            string sSQL = "";
+            string str;
+            num = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeRptBody);
+            str = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
+            string sCoreClause = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1;cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
+            switch (str)
+            {
+                case "0":
+                    sSQL = "SELECT COUNT(DISTINCT c.CustomerID) FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a WHERE " + msGetClause(oClientInfo, sParams);
+                    break;
+                case "1":
+                    sSQL = "SELECT COUNT(DISTINCT c.CustomerID) FROM tdCustomers as c INNER JOIN tdAddresses a ON c.AddressID=a.AddressID INNER JOIN (tdStatSalesCustomers AS s FULL OUTER JOIN tdStatSalesCustomers AS b ON (s.CustomerID=b.CustomerID AND s.DivisionNr=b.DivisionNr AND s.SalesPeriod=b.SalesPeriod";
+                    sSQL = dorrador.Sys.Data.DataTools.gsClauseAnd(sSQL, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams)) + ")) ON c.CustomerID=ISNULL(s.CustomerID, b.CustomerID) WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: true);
+                    break;
+                case "2":
+                    sSQL = "SELECT COUNT(DISTINCT c.CustomerID) FROM tdCustomers as c INNER JOIN tdAddresses a ON c.AddressID=a.AddressID INNER JOIN (tdStatSalesCustomers AS s FULL OUTER JOIN tdBudgetSalesCustomers AS b ON (s.CustomerID=b.CustomerID AND s.DivisionNr=b.DivisionNr AND s.SalesPeriod=b.SalesPeriod";
+                    sSQL = dorrador.Sys.Data.DataTools.gsClauseAnd(sSQL, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams)) + ")) ON c.CustomerID=ISNULL(s.CustomerID, b.CustomerID) WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: true);
+                    break;
+            }
+
+            dorrador.Sys.Data.Recordset recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+            int num2 = System.Convert.ToInt32(recordset.get_Fields(0).Value);
+            recordset.Close();
+            recordset = null;
+            return num2 > 0 ? ((num2 - 1) / num) + 1 : 0;
+        }
+
+        dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptGroupFooter(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, object vntGroupValue)
+        {
+            dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter clsRptFooter;
+            dorrador.Sys.Data.Recordset recordset;
+            dorrador.Sys.Data.Recordset recordset2 = null;
+            string str;
+            string str2;
+            string sSQL = "";
+            str = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
+            str2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
+            string str3;
+            str3 = msGetCurrencyMultiplier(oClientInfo, sParams);
+            string sGroupValue = System.Convert.ToString(vntGroupValue);
+            sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + str3 + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + str3 + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a";
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sGroupValue))
+                sSQL = (sSQL + " WHERE c.SalesDistrictID=") + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sGroupValue).ToString() + " AND " + msGetClause(oClientInfo, sParams, bBody: false);
+            else
+                sSQL = sSQL + " WHERE " + msGetClause(oClientInfo, sParams, bBody: false);
+            recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+            switch (str)
+            {
+                case "1":
+                    sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + str3 + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + str3 + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a ";
+                    if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sGroupValue))
+                        sSQL = (sSQL + " WHERE c.SalesDistrictID=") + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sGroupValue).ToString() + " AND " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
+                    else
+                        sSQL = sSQL + " WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
+                    recordset2 = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+                    break;
+                case "2":
+                    sSQL = "SELECT SUM(QuantityBudget) AS SumQuantity, CONVERT(Money,SUM(TurnoverBudget) " + str3 + ") AS SumTurnover, CONVERT(Money,SUM(RevenueBudget) " + str3 + ") AS SumRevenue FROM tdBudgetSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a";
+                    if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sGroupValue))
+                        sSQL = (sSQL + " WHERE c.SalesDistrictID=") + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sGroupValue).ToString() + " AND " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
+                    else
+                        sSQL = sSQL + " WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
+                    recordset2 = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+                    break;
+            }
+
+            clsRptFooter = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter();
+            clsRptFooter.gAddItem("", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            clsRptFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gebietssumme"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            clsRptFooter.gAddItem("", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            if (mbQuantity(oClientInfo))
+            {
+                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumQuantity").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                if (str != "0")
+                {
+                    decimal sCompare = recordset2.get_Fields("SumQuantity").cValue;
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumQuantity").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                    if (str2 != "0")
+                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumQuantity").cValue, ref sCompare, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                }
+            }
+
+            clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumTurnover").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            if (str != "0")
+            {
+                decimal sCompare2 = recordset2.get_Fields("SumTurnover").cValue;
+                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumTurnover").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                if (str2 != "0")
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumTurnover").cValue, ref sCompare2, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            }
+
+            clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumRevenue").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            if (str != "0")
+            {
+                decimal sCompare3 = recordset2.get_Fields("SumRevenue").cValue;
+                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumRevenue").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                if (str2 != "0")
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            }
+
+            return clsRptFooter;
+        }
+
+        private string msGetClause(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, bool bComparePeriods = false, bool bBody = true)
+        {
+            string text;
+            string sCoreClause;
+            string sClause;
+            string sTemp;
+            text = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "FilterClause", "");
+            text = dorrador.Sys.Tools.StringFunctions.Replace(text, "tdCustomers.", "c.");
+            text = dorrador.Sys.Tools.StringFunctions.Replace(text, "tdAddresses.", "a.");
+            sCoreClause = "txtCustomerFromExt:CustomerNumber>='$1';txtCustomerToExt:CustomerNumber<='$1'";
+            text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams));
+            sTemp = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboSalesDistrictID", "");
+            text = dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sTemp) ? dorrador.Sys.Data.DataTools.gsClauseAnd(text, "c.SalesDistrictID=" + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sTemp).ToString()) : dorrador.Sys.Data.DataTools.gsClauseAnd(text, "c.SalesDistrictID IS NOT NULL ");
+            if (bComparePeriods & bBody)
+            {
+                sCoreClause = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1";
+                sClause = dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams);
+                text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, "((" + sClause + ") OR s.SalesPeriod IS NULL)", dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sClause));
+                sCoreClause = "cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
+                sClause = dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams);
+                text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, "((" + sClause + ") OR b.SalesPeriod IS NULL)", dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sClause));
+                if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
+                {
+                    text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, "(s.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString() + " OR s.DivisionNr IS NULL)");
+                    text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, "(b.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString() + " OR b.DivisionNr IS NULL)");
+                }
+            }
+            else
+            {
+                text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, "(s.CustomerID=c.CustomerID AND c.AddressID=a.AddressID)");
+                sCoreClause = bComparePeriods ? "cboComparePeriodFrom:SalesPeriod>=$1;cboComparePeriodTo:SalesPeriod<=$1" : "cboPeriodFrom:SalesPeriod>=$1;cboPeriodTo:SalesPeriod<=$1";
+                text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams));
+                if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
+                {
+                    text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, "s.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
+                }
+            }
+
+            sTemp = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Customers", "");
+            sTemp = sTemp.Replace("tdCustomers.", "c.");
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sTemp))
+            {
+                text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, sTemp);
+            }
+
+            sTemp = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses", "");
+            sTemp = sTemp.Replace("tdAddresses.", "a.");
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sTemp))
+            {
+                text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, sTemp);
+            }
+
+            return text;
+        }
+
+        private string msGetCurrencyMultiplier(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams)
+        {
+            string sCurrency;
+            string sCurrencyInt;
+            int lPeriod;
+            sCurrency = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCurrency", "");
+            lPeriod = oClientInfo.oClientProperties.lCurrentPeriod;
+            sCurrencyInt = dorrador.Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, lPeriod);
+            return sCurrency == sCurrencyInt ? "" : " * " + dorrador.Sys.Tools.DataTypeFunctions.Str(dorrador.Sys.Main.Currencies.gdCurrConvertMultiplier(oClientInfo, lPeriod, sCurrencyInt, 0.0, sCurrency));
+        }
+
+        private decimal mcCompare(decimal cData, ref decimal cDataComp, ref string sCompareMode)
+        {
+            try
+            {
+                switch (sCompareMode)
+                {
+                    case "1":
+                        return (cData * 100) / cDataComp;
+                    case "2":
+                        return ((cData - cDataComp) * 100) / cDataComp;
+                }
+            }
+            catch
+            {
+            }
+
+            return 0;
+        }
+
+        private bool mbQuantity(dorrador.Sys.Data.ClientInfo oClientInfo)
+        {
+            return dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'") != 0;
+        }
+
+        private int mnQuantityStyle(dorrador.Sys.Data.ClientInfo oClientInfo)
+        {
+            return dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'") != 0 ? 0 : 8;
+        }
+    }
+}

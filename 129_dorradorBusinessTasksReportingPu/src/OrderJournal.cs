@@ -1,0 +1,344 @@
+using System.Text.RegularExpressions;
+using dorrador.BusinessTasks.Reporting.wfIRptInterface;
+using dorrador.Sys.Tools;
+using dorrador.Sys.Data;
+using dorrador.Sys.Main;
+using dorrador.Sys.Permissions;
+using dorrador.Sys.Xml;
+using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
+using DataSources = dorrador.Sys.Data.PublicEnums.wfEnumDataSources;
+
+namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
+{
+	public class OrderJournal : IRptInterface
+	{
+		public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
+		{
+			string gsGetRptCaption;
+			gsGetRptCaption = Dictionary.gsTranslate(oClientInfo, "Bestelljournal");
+			return gsGetRptCaption;
+		}
+		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		{
+			string gsGetRptInfoString;
+			Recordset rsRs;
+			string sSql = "";
+			string sPom = "";
+			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfeRptInfoGroupHeader)
+			{
+				sSql = "SELECT tdPurchaseOrders.BookingDate, " + "tdPurchaseOrders.OrderNumber, tdPurchaseOrders.SupplierNumber, " + "tdPurchaseOrders.Matchcode, tdProjects.ProjectNumber, tdPurchaseOrders.PriceType, " + "tdPurchaseOrders.ReferenceOrderNumber AS RefOrderNr " + "FROM tdPurchaseOrders LEFT JOIN tdProjects " + "ON (tdPurchaseOrders.ProjectID=tdProjects.ProjectID) " + "WHERE OrderID=" + DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString();
+				rsRs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
+				gsGetRptInfoString = "$EntityPurchaseOrders$";
+				if (rsRs.get_Item("RefOrderNr").sValue.bIsNotNullOrEmpty())
+				{
+					sPom = "; " + rsRs.get_Item("RefOrderNr").sValue;
+				}
+				gsGetRptInfoString = gsGetRptInfoString + rsRs.get_Fields("BookingDate").sValue + "; " + rsRs.get_Fields("OrderNumber").sValue + sPom + "; ";
+				gsGetRptInfoString = gsGetRptInfoString + rsRs.get_Fields("SupplierNumber").sValue + " - " + rsRs.get_Fields("Matchcode").sValue;
+				if (! DataTypeFunctions.IsDBNull(rsRs.get_Fields("ProjectNumber").Value))
+				{
+					gsGetRptInfoString = gsGetRptInfoString + " (" + Dictionary.gsTranslate(oClientInfo, "ProjektNr.") + " " + rsRs.get_Fields("ProjectNumber").sValue + ")";
+				}
+				if (rsRs.get_Fields("PriceType").cValue == 0)
+				{
+					gsGetRptInfoString = gsGetRptInfoString + ", (" + Dictionary.gsTranslate(oClientInfo, "netto") + ")";
+				}
+				else
+				{
+					gsGetRptInfoString = gsGetRptInfoString + ", (" + Dictionary.gsTranslate(oClientInfo, "brutto") + ")";
+				}
+			}
+			else
+			{
+				gsGetRptInfoString = "";
+			}
+			return gsGetRptInfoString;
+		}
+		public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
+		{
+			clsRptHeader goGetRptHeader;
+			string sPom = "";
+			string sCurrUnitInternal = Currencies.gsCurrUnitInternal(oClientInfo, -1);
+			goGetRptHeader = new clsRptHeader();
+			if (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", "") == "1")
+			{
+				sPom += "NoPos";
+			}
+			if (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", "") == "2")
+			{
+				sPom += "WithPos";
+			}
+			oClientInfo.oSessionCache.gbSetValue("Reporting", "Settings", "Name", "PurchaseOrdersOrderJournal" + sPom);
+			switch (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", ""))
+			{
+				case "1":
+					 goGetRptHeader.gAddItem("50", "Belegnr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 2);
+					goGetRptHeader.gAddItem("120", "Ihr Beleg", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					goGetRptHeader.gAddItem("120", "Betreff", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					goGetRptHeader.gAddItem("50", "Projektnr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Datum", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Lieferantennr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Lieferdatum", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Vertreternr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Belegbetrag", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("30", "WKZ", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("80", "Wert(" + sCurrUnitInternal + ")", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					break;
+				case "2":
+					 goGetRptHeader.gAddItem("50", "Artikelnr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("150", "Bezeichnung(Zusatz)", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("150", "Artikelbezeichnung", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					goGetRptHeader.gAddItem("150", "Artikelbez.(Zusatz)", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					goGetRptHeader.gAddItem("100", "Hst.-Nr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					goGetRptHeader.gAddItem("50", "Lieferdatum", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Vertreternr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Menge", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("30", "ME", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Einzelpreis", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("30", "PE", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("50", "Rabatt", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("50", "Gesamtpreis", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("30", "WKZ", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("80", "Wert(" + sCurrUnitInternal + ")", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					break;
+			}
+			goGetRptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
+			return goGetRptHeader;
+		}
+		public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
+		{
+			Recordset grsGetRptBody;
+			string sSql;
+			string sPom;
+			int PageSize;
+			bool Pos;
+			string sFromClause = msGetTables();
+			string sCurrUnitInternal = Currencies.gsCurrUnitInternal(oClientInfo, -1);
+			PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfePageSizeOutputRows);
+			Pos = XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", "") == "2";
+			if (Pos)
+			{
+				sSql = "SELECT tdPurchaseOrders.OrderID as rptGroupOrderID,  tdPurchaseOrderPos.ProductID AS EntityProducts, " + "tdPurchaseOrderPos.ProductNumber, " + "tdPurchaseOrderPos.Name1 AS ProductName,  " + "tdPurchaseOrderPos.Name2,  " + "tdProducts.Name1,  " + "tdProducts.Name2,  " + "tdProducts.ManufacturerNumber,  " + "tdPurchaseOrderPos.DeliveryDate AS DeliveryDate,  " + "tdRepresentatives.RepresentativeNumber, tdPurchaseOrderPos.Quantity, tdPurchaseOrderPos.Unit,  " + "tdPurchaseOrderPos.Price, tdPurchaseOrderPos.PriceUnit,  " + "CONVERT(CHAR,tdPurchaseOrderPos.Discount) + ' %', tdPurchaseOrderPos.PriceS+ISNULL(tdPurchaseOrderPos.DiscountS,0),  " + "tdPurchaseOrders.CurrUnit, tdPurchaseOrderPos.InternalTurnover " + "FROM " + sFromClause + " WHERE " + msGetClause(oClientInfo, sParams);
+				sPom = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+				if (sPom != "PosDeliveryDate" && !Regex.IsMatch(sPom, @"^[A-Za-z0-9_.]+$"))
+				{
+					sPom = "OrderNumber";
+				}
+				if (sPom == "PosDeliveryDate")
+				{
+					sSql += " ORDER BY (SELECT MIN(DeliveryDate) FROM tdPurchaseOrderPos sp2 WHERE sp2.OrderID=tdPurchaseOrders.OrderID), OrderNumber";
+				}
+				else
+				{
+					sSql = sSql + " ORDER BY " + sPom;
+					if (sPom != "OrderNumber")
+					{
+						sSql += ", OrderNumber";
+					}
+				}
+			}
+			else
+			{
+				sSql = "SELECT tdPurchaseOrders.OrderID AS EntityPurchaseOrders,  MIN(tdPurchaseOrders.OrderNumber),  " + "MIN(tdPurchaseOrders.ReferenceOrderNumber),  MIN(tdPurchaseOrders.ReferenceText),  " + "MIN(tdProjects.ProjectNumber), MIN(tdPurchaseOrders.BookingDate), " + "MIN(tdPurchaseOrders.SupplierID) AS EntitySuppliers, " + "MIN(tdPurchaseOrders.SupplierNumber),  MIN(tdPurchaseOrders.Matchcode),  " + "MIN(tdPurchaseOrders.DeliveryDate) AS DeliveryDate,  " + "MIN(tdRepresentatives.RepresentativeNumber), " + "SUM(tdPurchaseOrderPos.PriceS+ISNULL(tdPurchaseOrderPos.DiscountS,0)) AS OrderSum,  " + "MIN(tdPurchaseOrders.CurrUnit),  SUM(tdPurchaseOrderPos.InternalTurnover) AS InternalTurnover " + "FROM " + sFromClause + " WHERE " + msGetClause(oClientInfo, sParams) + " GROUP BY tdPurchaseOrders.OrderID";
+				sPom = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+				if (sPom != "PosDeliveryDate" && !Regex.IsMatch(sPom, @"^[A-Za-z0-9_.]+$"))
+				{
+					sPom = "OrderNumber";
+				}
+				if (sPom == "PosDeliveryDate")
+				{
+					sSql += " ORDER BY (SELECT MIN(DeliveryDate) FROM tdPurchaseOrderPos sp2 WHERE sp2.OrderID=tdPurchaseOrders.OrderID), MIN(OrderNumber)";
+				}
+				else
+				{
+					sSql = sSql + " ORDER BY MIN(" + sPom + ")";
+					if (sPom != "OrderNumber")
+					{
+						sSql += ", MIN(OrderNumber)";
+					}
+				}
+			}
+			grsGetRptBody = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, PageSize, sSql);
+			return grsGetRptBody;
+		}
+		public clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
+		{
+			clsRptFooter goGetRptFooter;
+			goGetRptFooter = moGetRptGroupFooter(oClientInfo, sParams, null);
+			return goGetRptFooter;
+		}
+		public clsRptFooter goGetRptGroupFooter(ClientInfo oClientInfo, string sParams, object vntGroupValue)
+		{
+			clsRptFooter goGetRptGroupFooter;
+			goGetRptGroupFooter = moGetRptGroupFooter(oClientInfo, sParams, vntGroupValue);
+			return goGetRptGroupFooter;
+		}
+		private clsRptFooter moGetRptGroupFooter(ClientInfo oClientInfo, string sParams, object vntGroupValue)
+		{
+			clsRptFooter moGetRptGroupFooter;
+			Recordset rsPom;
+			string sSql;
+			string sOrderSum;
+			string sFromClause = msGetTables();
+			string sCurrUnitInternal = Currencies.gsCurrUnitInternal(oClientInfo, -1);
+			sSql = "SELECT SUM(tdPurchaseOrderPos.InternalTurnover) AS OrderSum ";
+			sSql = sSql + " FROM " + sFromClause + " WHERE " + msGetClause(oClientInfo, sParams);
+			if (vntGroupValue == null)
+			{
+				sOrderSum = "Gesamtsumme";
+			}
+			else
+			{
+				sSql = sSql + " AND tdPurchaseOrders.OrderID=" + DataTypeFunctions.glCInt(vntGroupValue).ToString();
+				sOrderSum = "Belegsumme";
+			}
+			rsPom = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
+			moGetRptGroupFooter = new clsRptFooter();
+			moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			if (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", "") == "1")
+			{
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, sOrderSum), PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			}
+			else
+			{
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, sOrderSum), PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			}
+			moGetRptGroupFooter.gAddItem(StringFunctions.Format(rsPom.get_Fields("OrderSum").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			return moGetRptGroupFooter;
+		}
+		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
+		{
+			int glGetRptPageCount;
+			Recordset rsPom;
+			string sSql = "";
+			int Count;
+			int PageSize;
+			string sFromClause = msGetTables();
+			switch (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", ""))
+			{
+				case "1":
+					 sSql = "SELECT COUNT(DISTINCT tdPurchaseOrders.OrderID) FROM " + sFromClause + " WHERE ";
+					break;
+				case "2":
+					 sSql = "SELECT COUNT(DISTINCT tdPurchaseOrderPos.OrderPosID) FROM " + sFromClause + " WHERE ";
+					break;
+			}
+			sSql += msGetClause(oClientInfo, sParams);
+			rsPom = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
+			Count = DataTypeFunctions.glCInt(rsPom.get_Fields(0).Value);
+			glGetRptPageCount = 0;
+			if (Count > 0)
+			{
+				PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfePageSizeOutputRows);
+				glGetRptPageCount = (Count - 1) / PageSize + 1;
+			}
+			return glGetRptPageCount;
+		}
+		private string msGetTables()
+		{
+			string msGetTables;
+			msGetTables = "tdPurchaseOrders " + " INNER JOIN tdPurchaseOrderPos ON tdPurchaseOrders.OrderID=tdPurchaseOrderPos.OrderID " + " INNER JOIN tdPurchaseOrderTypes ON tdPurchaseOrders.OrderType=tdPurchaseOrderTypes.OrderType " + " LEFT JOIN tdProjects ON tdPurchaseOrders.ProjectID=tdProjects.ProjectID " + " LEFT JOIN tdRepresentatives ON tdPurchaseOrders.RepresentativeID=tdRepresentatives.RepresentativeID " + " LEFT JOIN tdProducts ON tdPurchaseOrderPos.ProductID = tdProducts.ProductID ";
+			return msGetTables;
+		}
+		private string msGetClause(ClientInfo oClientInfo, string sParams)
+		{
+			string msGetClause;
+			string sSql = "";
+			string sPom;
+			string sTmp;
+			msGetClause = " tdPurchaseOrderPos.BaseQuantity<>0";
+			msGetClause = msGetClause.gsClauseAnd("tdPurchaseOrderTypes.StateOutput IN (1,3,7)");
+			sSql = "txtSupplierFromExt:tdPurchaseOrders.SupplierNumber>='$1';" + "txtSupplierToExt:tdPurchaseOrders.SupplierNumber<='$1'";
+			msGetClause = DataTools.gsClauseAnd(msGetClause, XmlFunctions.gsBuildClauseFromXML(sSql, sParams));
+			sPom = XmlFunctions.gsGetXMLText(sParams, "cboSupplierGroup", "");
+			if (sPom.bIsNotNullOrEmpty())
+			{
+				if (XmlFunctions.gsGetXMLText(sParams, "chkSupplierSubGroups", "").bIsNullOrEmpty())
+				{
+					msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrders.SupplierGroup=" + sPom.gs2Sql());
+				}
+				else
+				{
+					sTmp = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sPom.gs2Sql(), "", DataSources.wfeGetExisting);
+					if (sTmp.bIsNotNullOrEmpty())
+					{
+						msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrders.SupplierGroup IN (" + "SELECT SupplierGroupName FROM tdSupplierGroups " + "WHERE SupplierGroupTree LIKE " + (sTmp + "%").gs2Sql() + ")");
+					}
+					else
+					{
+						msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrders.SupplierGroup=" + sPom.gs2Sql());
+					}
+				}
+			}
+			if (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", "") == "2")
+			{
+				msGetClause += " AND (tdPurchaseOrderPos.PosType=1 OR tdPurchaseOrderPos.PosType=2)";
+				sSql = "txtProductFromExt:tdPurchaseOrderPos.ProductNumber>='$1';" + "txtProductToExt:tdPurchaseOrderPos.ProductNumber<='$1'";
+				msGetClause = DataTools.gsClauseAnd(msGetClause, XmlFunctions.gsBuildClauseFromXML(sSql, sParams));
+				sPom = XmlFunctions.gsGetXMLText(sParams, "cboProductGroup", "");
+				if (sPom.bIsNotNullOrEmpty())
+				{
+					if (XmlFunctions.gsGetXMLText(sParams, "chkProductSubGroups", "").bIsNullOrEmpty())
+					{
+						msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrderPos.ProductGroup=" + sPom.gs2Sql());
+					}
+					else
+					{
+						sTmp = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sPom.gs2Sql(), "", DataSources.wfeGetExisting);
+						if (sTmp.bIsNotNullOrEmpty())
+						{
+							msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrderPos.ProductGroup IN (" + "SELECT ProductGroupName FROM tdProductGroups " + "WHERE ProductGroupTree LIKE " + (sTmp + "%").gs2Sql() + ")");
+						}
+						else
+						{
+							msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrderPos.ProductGroup=" + sPom.gs2Sql());
+						}
+					}
+				}
+			}
+			sTmp = XmlFunctions.gsGetXMLText(sParams, "txtBookingDateFrom", "");
+			sPom = XmlFunctions.gsGetXMLText(sParams, "txtBookingDateTo", "");
+			msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrders.BookingDate>=" + DataTools.gsDate2Sql(sTmp), DataTypeFunctions.IsDate(sTmp));
+			msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrders.BookingDate<=" + DataTools.gsDate2Sql(sPom), DataTypeFunctions.IsDate(sPom));
+			sSql = "txtProjectFromExt:tdProjects.ProjectNumber>='$1';" + "txtProjectToExt:tdProjects.ProjectNumber<='$1';" + "txtRepresentativeFromExt:tdRepresentatives.RepresentativeNumber>='$1';" + "txtRepresentativeToExt:tdRepresentatives.RepresentativeNumber<='$1'";
+			msGetClause = DataTools.gsClauseAnd(msGetClause, XmlFunctions.gsBuildClauseFromXML(sSql, sParams));
+			if (XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "").bIsNullOrEmpty())
+			{
+				msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrders.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
+			}
+			msGetClause = DataTools.gsClauseAnd(msGetClause, XmlFunctions.gsGetXMLText(sParams, "AttributeClause", ""));
+			sPom = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "PurchaseOrders", "");
+			if (sPom.bIsNotNullOrEmpty())
+			{
+				msGetClause = DataTools.gsClauseAnd(msGetClause, sPom);
+			}
+			DynamicObject oDynParams = new DynamicObject();
+			oDynParams.set_Prop("Params", sParams);
+			oDynParams.set_Prop("Clause", msGetClause);
+			sSql = XmlFunctions.gsGetXMLText(sParams, "Report", "");
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "ReportClause", sSql, "", oDynParams);
+			msGetClause = oDynParams.get_sProp("Clause", "");
+			return msGetClause;
+		}
+	}
+}

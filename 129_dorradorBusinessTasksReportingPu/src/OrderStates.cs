@@ -1,0 +1,156 @@
+namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
+{
+    using dorrador.BusinessTasks.Reporting.wfIRptInterface;
+    using dorrador.Sys.Data;
+    using dorrador.Sys.Main;
+    using dorrador.Sys.Tools;
+    using dorrador.Sys.Xml;
+    using System.Runtime.CompilerServices;
+
+    /// <summary>
+    /// Status overview of purchase documents with their order state, manual state and accounting
+    /// transfer state.
+    /// </summary>
+    public class OrderStates : IRptInterface
+    {
+        public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
+        {
+            string str;
+            str = Dictionary.gsTranslate(oClientInfo, "Statusübersicht Einkaufsbelege", null);
+            return str;
+        }
+
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
+        {
+            return "";
+        }
+
+        public wfIRptInterface.clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
+        {
+            wfIRptInterface.clsRptHeader header = new wfIRptInterface.clsRptHeader();
+            header.gAddItem("90", "Belegnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+            header.gAddItem("60", "Belegdatum", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+            // The header has fifteen columns, one for each field of the body query after the
+            // entity ID, in the same order.
+            header.gAddItem("60", "Status", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 2);
+            header.gAddItem("60", "Zustand", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+            header.gAddItem("60", "Übergabestatus", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+            header.gAddItem("60", "Übergabedatum", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+            header.gAddItem("*", "Meldung", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+            header.gAddItem("250", "Übergabestapel", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0x200);
+            header.gAddItem("250", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0x200);
+            header.gAddItem("250", "Betreff", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0x200);
+            header.gAddItem("60", "Bruttobetrag", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", 0x200);
+            header.gAddItem("60", "Nettobetrag", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", 0x200);
+            header.gAddItem("60", "Mwst.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", 0x200);
+            header.gAddItem("60", "Belegsumme", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", 0x200);
+            header.gAddItem("60", "Wkz", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0x200);
+            // Column captions are translated here, so the German texts above are dictionary keys.
+            header.gbTranslateDescriptions(oClientInfo, "", "*");
+            return header;
+        }
+
+        public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
+        {
+            Recordset recordset;
+            int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfListBodyPageSize);
+            // State texts are translated per request and quoted with gsStr2Sql, since they are
+            // inserted into the SQL as literals.
+            string clauseFields = " po.OrderID AS EntityPurchaseOrders, po.OrderNumber, po.BookingDate,  pos.StateDesc,  CASE po.OrderState WHEN 0 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "neu", null)) + "                    WHEN 1 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "verarbeitet", null)) + "                    WHEN 2 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "geändert", null)) + "                    WHEN 3 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "gedruckt", null)) + "                    ELSE ''  END,   CASE ta.TransferStatus WHEN 0 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "bereit", null)) + "                    WHEN 1 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "verarbeitet", null)) + "                    WHEN 2 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "fehlerhaft", null)) + "                    ELSE " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "offen", null)) + " END,   tabi.TransferDate, tabi.ErrorMessage, tab.BatchDesc,  po.Matchcode, po.ReferenceText, po.OrderSumGross, po.OrderSumGross - po.TaxSum, po.TaxSum, po.OrderSum, po.CurrUnit";
+            string clause = this.msGetTables(oClientInfo, sParams);
+            // Rows are sorted by document number so paging stays stable between pages.
+            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, glGetPageSize, clauseFields, clause, this.msGetClause(oClientInfo, sParams), "", "po.OrderNumber", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfAppDataSource);
+            return recordset;
+        }
+
+        public wfIRptInterface.clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
+        {
+            return null;
+        }
+
+        public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
+        {
+            int num2;
+            int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfListBodyPageSize);
+            int num = DataMethods.glGetDBCount(oClientInfo, this.msGetTables(oClientInfo, sParams), this.msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfAppDataSource);
+            // Unlike the other reports, an empty result gives 0 pages instead of 1.
+            if (num > 0)
+            {
+                num2 = ((num - 1) / glGetPageSize) + 1;
+            }
+            else
+            {
+                num2 = 0;
+            }
+            return num2;
+        }
+
+        public wfIRptInterface.clsRptFooter goGetRptGroupFooter(ClientInfo oClientInfo, string sParams, object vntGroupValue)
+        {
+            return null;
+        }
+
+        private string msGetTables(ClientInfo oClientInfo, string sParams)
+        {
+            string clause;
+            // The transfer join is a LEFT JOIN so documents never transferred still appear; only
+            // transfer rows with item type 2 match purchase documents.
+            clause = " tdPurchaseOrders po  INNER JOIN tdPurchaseOrderTypes pot ON po.OrderType=pot.OrderType LEFT JOIN  (tdTransferAccounting ta LEFT JOIN tdTransferAccountingBatchItems tabi  ON ta.TransferID=tabi.TransferID AND ta.TransferStatus=tabi.Transferstatus) ON po.OrderID=ta.ItemID AND ta.ItemType=2 LEFT JOIN tdPurchaseOrderStates pos  ON po.ManualOrderState=pos.StateID  LEFT JOIN tdTransferAccountingBatches tab ON tabi.BatchID=tab.BatchID ";
+            return clause;
+        }
+
+        private string msGetClause(ClientInfo oClientInfo, string sParams)
+        {
+            string str;
+            string clauseFields = "";
+            // Only order types whose type row has a nonzero Fincancials flag are listed; the
+            // column name is used as it is spelled in the schema.
+            clauseFields = DataTools.gsClauseAnd(clauseFields, "Fincancials<>0");
+            string orderNumberClause = "txtOrderNumberFromExt:OrderNumber>='$1';txtOrderNumberToExt:OrderNumber<='$1';";
+            clauseFields = DataTools.gsClauseAnd(clauseFields, XmlFunctions.gsBuildClauseFromXML(orderNumberClause, sParams));
+            string dateFrom = XmlFunctions.gsGetXMLText(sParams, "txtDateFrom", "");
+            string corresponding = XmlFunctions.gsGetXMLText(sParams, "txtDateTo", "");
+            // Date bounds are applied only when the text parses as a date; anything else is
+            // ignored instead of failing.
+            if (DataTypeFunctions.gbDate(dateFrom))
+            {
+                clauseFields = DataTools.gsClauseAnd(clauseFields, "BookingDate>=" + DataTools.gsDate2Sql(dateFrom));
+            }
+            if (DataTypeFunctions.gbDate(corresponding))
+            {
+                clauseFields = DataTools.gsClauseAnd(clauseFields, "BookingDate<=" + DataTools.gsDate2Sql(corresponding));
+            }
+            str = XmlFunctions.gsGetXMLText(sParams, "cboOrderState", "");
+            // -1 means all order states; any other value is converted to an integer before it is
+            // added.
+            if (str != "-1")
+            {
+                clauseFields = DataTools.gsClauseAnd(clauseFields, "OrderState=" + DataTypeFunctions.glCInt(str).ToString());
+            }
+            str = XmlFunctions.gsGetXMLText(sParams, "cboManualOrderState", "");
+            if (Extensions.bIsNotNullOrEmpty(str))
+            {
+                clauseFields = DataTools.gsClauseAnd(clauseFields, "ManualOrderState=" + DataTypeFunctions.glCInt(str).ToString());
+            }
+            str = XmlFunctions.gsGetXMLText(sParams, "cboAccountingState", "");
+            if (str != "-1")
+            {
+                // -2 selects documents with no transfer row at all, which the LEFT JOIN leaves as
+                // NULL.
+                if (str == "-2")
+                {
+                    clauseFields = DataTools.gsClauseAnd(clauseFields, "ta.TransferStatus IS NULL");
+                }
+                else
+                {
+                    clauseFields = DataTools.gsClauseAnd(clauseFields, "ta.TransferStatus=" + DataTypeFunctions.glCInt(str).ToString());
+                }
+            }
+            if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
+            {
+                clauseFields = DataTools.gsClauseAnd(clauseFields, "po.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
+            }
+            return clauseFields;
+        }
+    }
+}
