@@ -570,7 +570,7 @@ Public Class BasicFunctions
         Else
             i = lLeftPos
             j = lRightPos
-            oCenterObj = colData((i + j) / 2)
+            oCenterObj = colData(CInt((i + j) / 2))
 
             While (i <= j)
                 Select Case lSortDirection

@@ -242,7 +242,7 @@ Public Class StringFunctions
         sDelimiter = Replace(sDelimiter, ")", "\)")
         sDelimiter = Replace(sDelimiter, "*", "\*")
 
-        Return Regex.Split(sVal, sDelimiter)
+        Return System.Text.RegularExpressions.Regex.Split(sVal, sDelimiter)
     End Function
 
     Public Shared Function Join(asVal() As String, sDelimiter As String) As String
@@ -559,7 +559,7 @@ Public Class StringFunctions
 
     Public Shared Function gsCleanWordText(sValue As String) As String
         Try
-            Return Regex.Replace(sValue, "[^\w]", String.Empty)
+            Return System.Text.RegularExpressions.Regex.Replace(sValue, "[^\w]", String.Empty)
         Catch ex As Exception
             Return String.Empty
         End Try
