@@ -481,7 +481,7 @@ Public Class mfHeader
 
         'Add Modules which have a "PhoneAccess"-Task and ParentModule
         Dim rsTemp As Sys.Data.Recordset = Nothing
-        rsTemp = DataMethods.grsGetDBRecordset(MyBase.oClientInfo, "*", "tsPhoneModules", "ParentModule IS NULL", "", "ShowIndex", Sys.Data.PublicEnums.wfEnumDataSources.dsSystem)
+        rsTemp = DataMethods.grsGetDBRecordset(MyBase.oClientInfo, "*", "tsPhoneModules", "ParentModule IS NULL", "", "ShowIndex", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         While rsTemp.EOF = False
             Dim bValid As Boolean = Sys.Permissions.Permissions.gbCheckTaskPermission(MyBase.oClientInfo, "PhoneAccess_" + rsTemp.Item("ModuleName").sValue, "")
@@ -581,7 +581,7 @@ Public Class mfHeader
                                                                      "tdDivisions", _
                                                                      "DivisionID=" & oClientInfo.oClientProperties.lDivisionNr, _
                                                                      "", "", _
-                                                                     Sys.Data.PublicEnums.wfEnumDataSources.dsData)
+                                                                     Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             If Not orsTemp.EOF Then
                 msDivisionText = orsTemp.Fields("MenuText").sValue
                 msDivisionColor = orsTemp.Fields("MenuColor").sValue

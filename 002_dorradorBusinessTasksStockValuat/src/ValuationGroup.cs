@@ -125,7 +125,7 @@ namespace dorrador.BusinessTasks.Stock.Valuation.ValuationGroup
 						}
 
 						oRs = DataMethods.grsGetDBRecordset(oClientInfo, sTables, sFields,
-							StringFunctions.Replace(sCondition, "$1$", sIdentString, true), sTables, sOrder, PublicEnums.wfEnumDataSources.wfSQLData);
+							StringFunctions.Replace(sCondition, "$1$", sIdentString, true), sTables, sOrder, PublicEnums.wfEnumDataSources.wfDataSourceData);
 						// nur den ersten verwendeten Main-Artikei nehmen, da von evtl. mehreren nur einer zutrifft, wenn eine
 						// Variante eines anderen Artikels bevorzugt werden soll
 						while (!oRs.EOF)
@@ -151,7 +151,7 @@ namespace dorrador.BusinessTasks.Stock.Valuation.ValuationGroup
 					Collection colLgr = new Collection();
 
 					oRs = DataMethods.grsGetDBRecordset(oClientInfo, sTables, sFields,
-							sCondition, sTables, sOrder, PublicEnums.wfEnumDataSources.wfSQLData);
+							sCondition, sTables, sOrder, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					while (!oRs.EOF)
 					{
 						lMainID = oRs.get_Fields("StockMainID").lValue;

@@ -820,7 +820,7 @@ Public Class DataTypeFunctions
     ''' <remarks>Achtung : Math.Round(1.295,2),MidPoint.AwayFromZero = 1.3 , MidPoint.ToEven=92 !</remarks>
     Public Shared Function gcRound(ByVal cValue As Decimal,
                                    ByVal nDecimals As Short,
-                                   ByVal nRoundMode As wfEnumRoundMode) As Decimal
+                                   Optional ByVal nRoundMode As wfEnumRoundMode = wfEnumRoundMode.wfRoundModeNormal) As Decimal
         Dim cX As Decimal
         Dim cTest As Decimal
 
@@ -926,7 +926,7 @@ Public Class DataTypeFunctions
             Case "ms" : dDiff = tspDiff.TotalMilliseconds
             Case "q"
                 dDiff = (dtDate1.Year - dtDate2.Year) * 4
-                dDiff += glCInt((dtDate1.Month - 1) / 3) - glCInt((dtDate2.Month - 1) / 3)
+                dDiff += (dtDate1.Month - 1) \ 3 - (dtDate2.Month - 1) \ 3
             Case "w" : dDiff = Fix(tspDiff.TotalDays / 7)
             Case "ww" : dDiff = Fix(tspDiff.TotalDays / 7) : If WeekDay(dtDate1) < WeekDay(dtDate2) Then dDiff += 1
             Case Else
@@ -1048,9 +1048,9 @@ Public Class DataTypeFunctions
         Dim dtDate As Date, lDayOfYear As Integer, cal As New System.Globalization.GregorianCalendar
         Dim lCalWeek As Integer
 
-        lHelp = StringFunctions.InStr(-1, sWeek, "/", True)
         If StringFunctions.LCase(StringFunctions.Left(sWeek, 3)) = "kw " Then sWeek = StringFunctions.Mid(sWeek, 4)
         If StringFunctions.LCase(StringFunctions.Left(sWeek, 2)) = "kw" Then sWeek = StringFunctions.Mid(sWeek, 3)
+        lHelp = StringFunctions.InStr(-1, sWeek, "/", True)
 
         If lHelp > 0 Then
             lWeek = glCInt(StringFunctions.Left(sWeek, lHelp - 1))

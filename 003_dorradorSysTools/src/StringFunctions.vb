@@ -7,7 +7,8 @@ Public Class StringFunctions
 
     Public Shared Function Asc(c As Char) As Integer
         Dim btA() As Byte = Nothing
-        Dim encDefault As System.Text.Encoding = System.Text.Encoding.Default
+        ' The Windows ANSI code page (Mono's Encoding.Default is UTF-8), the one Chr reverses.
+        Dim encDefault As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
 
         btA = encDefault.GetBytes(c)
 

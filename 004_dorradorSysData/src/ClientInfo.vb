@@ -198,7 +198,7 @@ Public Class ClientInfo
 
 #Region "Logging Data to Events and Database"
     Public Sub LogSysEvent(ByVal sMessage As String)
-        LogSysEvent(sMessage, Tools.wfEnumEventLogEntryTypes.ELEErrorMessage)
+        LogSysEvent(sMessage, Tools.wfEnumEventLogEntryTypes.Error)
     End Sub
     Public Sub LogSysEvent(ByVal sMessage As String, ByVal lEventType As Tools.wfEnumEventLogEntryTypes)
         Call LogSysEvent(sMessage, lEventType, PublicEnums.wfEnumLogEventCategories.wfLogEventUnknown)
@@ -229,7 +229,7 @@ Public Class ClientInfo
     End Sub 'LogSysEvent
     Public Sub LogSysEvent(ByVal oException As Exception, ByVal sProlog As String)
         'log the exception to the windows event log
-        LogSysEvent(oException, sProlog, Tools.wfEnumEventLogEntryTypes.ELEErrorMessage, PublicEnums.wfEnumLogEventCategories.wfLogEventUnknown)
+        LogSysEvent(oException, sProlog, Tools.wfEnumEventLogEntryTypes.Error, PublicEnums.wfEnumLogEventCategories.wfLogEventUnknown)
     End Sub
     ''' <summary>
     ''' The final text is the database line, then "User: name", then the prolog followed by " :"

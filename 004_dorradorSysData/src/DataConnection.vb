@@ -62,7 +62,7 @@ Public Class DataConnection
             If (nDataSource > 4) Then
                 szConn = ClientValues.gsGetClientValue(oClientInfo, "ExternalDatabase" & nDataSource - 4, "")
             Else
-                szConn = oClientInfo.oClientProperties.Item(nDataSource)
+                szConn = oClientInfo.oClientProperties(nDataSource)
             End If
 
             ' An existing but closed connection object is reopened rather than replaced. The
@@ -120,7 +120,7 @@ Public Class DataConnection
                     If (nDataSource > 4) Then
                         szConn = ClientValues.gsGetClientValue(oClientInfo, "ExternalDatabase" & nDataSource - 4, "")
                     Else
-                        szConn = oClientInfo.oClientProperties.Item(nDataSource)
+                        szConn = oClientInfo.oClientProperties(nDataSource)
                     End If
                     cnnTemp = DBConnection.GetConnection(szConn, mlMaxPoolSize)
                     mcnnNoTr(nDataSource) = cnnTemp

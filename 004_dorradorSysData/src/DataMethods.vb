@@ -40,7 +40,7 @@ Public Class DataMethods
         sQry = msUnicode(oClientInfo, sQry)
 
         oConn = oClientInfo.oDataConn(oClientInfo, nDataSource)
-        oCmd = DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand
+        oCmd = wfSys.DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand
         oCmd.CommandType = System.Data.CommandType.Text
         oCmd.Transaction = oClientInfo.oDataConn.oTrn(oClientInfo, nDataSource)
 
@@ -107,7 +107,7 @@ Public Class DataMethods
             sQry &= " OPTION (USE HINT('DISABLE_OPTIMIZER_ROWGOAL')) "
         End If
         oConn = oClientInfo.oDataConn(oClientInfo, nDataSource)
-        oCmd = DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand()
+        oCmd = wfSys.DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand()
         oCmd.CommandType = System.Data.CommandType.Text
         oCmd.Transaction = oClientInfo.oDataConn.oTrn(oClientInfo, nDataSource)
 
@@ -277,9 +277,9 @@ Public Class DataMethods
         Dim sQueryCacheKey As String = msGetCacheKey(sClause, oParams)
         sCacheKey = sTable & "." & sField & "." & sQueryCacheKey & "." & sDefault & "." & nDataSource
         Dim sDatabase As String
-        If nDataSource = wfSys.PublicEnums.wfEnumDataSources.wfDataSourceGlobal Then
+        If nDataSource = wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceGlobal Then
             sDatabase = "wfGlobal"
-        ElseIf nDataSource = wfSys.PublicEnums.wfEnumDataSources.wfDataSourceSystem Then
+        ElseIf nDataSource = wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceSystem Then
             sDatabase = "wfSystem"
         Else
             sDatabase = oClientInfo.oClientProperties.sCurrentDatabase(False)
@@ -291,14 +291,14 @@ Public Class DataMethods
         oClientInfo.oGlobalMemoryCache.gbSetValue(sDatabase, "wfSysData", "gsGetDBValueGlobalCache", sCacheKey, sValue)
         Return sValue
     End Function
-    Public Shared Sub gCleargsGetDBValueGlobalCache(ByVal oClientInfo As ClientInfo, ByVal sField As String, ByVal sTable As String, ByVal sClause As String, ByVal oParams As wfSys.QueryParams, Optional ByVal sDefault As String = "", Optional ByVal nDataSource As wfSys.PublicEnums.wfEnumDataSources = wfSys.PublicEnums.wfEnumDataSources.wfDataSourceData)
+    Public Shared Sub gCleargsGetDBValueGlobalCache(ByVal oClientInfo As ClientInfo, ByVal sField As String, ByVal sTable As String, ByVal sClause As String, ByVal oParams As wfSysData.QueryParams, Optional ByVal sDefault As String = "", Optional ByVal nDataSource As wfSysData.PublicEnums.wfEnumDataSources = wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Dim sCacheKey As String
         Dim sQueryCacheKey As String = msGetCacheKey(sClause, oParams)
         sCacheKey = sTable & "." & sField & "." & sQueryCacheKey & "." & sDefault & "." & nDataSource
         Dim sDatabase As String
-        If nDataSource = wfSys.PublicEnums.wfEnumDataSources.wfDataSourceGlobal Then
+        If nDataSource = wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceGlobal Then
             sDatabase = "wfGlobal"
-        ElseIf nDataSource = wfSys.PublicEnums.wfEnumDataSources.wfDataSourceSystem Then
+        ElseIf nDataSource = wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceSystem Then
             sDatabase = "wfSystem"
         Else
             sDatabase = oClientInfo.oClientProperties.sCurrentDatabase(False)
@@ -315,9 +315,9 @@ Public Class DataMethods
         Dim sQueryCacheKey As String = msGetCacheKey(sClause, oParams)
         sCacheKey = sTable & "." & sField & "." & sQueryCacheKey & "." & lDefault & "." & nDataSource
         Dim sDatabase As String
-        If nDataSource = wfSys.PublicEnums.wfEnumDataSources.wfDataSourceGlobal Then
+        If nDataSource = wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceGlobal Then
             sDatabase = "wfGlobal"
-        ElseIf nDataSource = wfSys.PublicEnums.wfEnumDataSources.wfDataSourceSystem Then
+        ElseIf nDataSource = wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceSystem Then
             sDatabase = "wfSystem"
         Else
             sDatabase = oClientInfo.oClientProperties.sCurrentDatabase(False)
@@ -371,7 +371,7 @@ Public Class DataMethods
         '          https://www.mssqltips.com/sqlservertip/4343/sql-server-offset-and-fetch-options/
         Dim bUseOffsetFetchSyntax = False
         sQry = wfSys.Tools.StringFunctions.Trim(sQry)
-        If nDataSource = wfSys.PublicEnums.wfEnumDataSources.wfDataSourceData Then
+        If nDataSource = wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceData Then
             If Not (oClientInfo.oClientProperties.lDatabaseVersion < 110) Then
                 Dim lOrderByPos As Integer = sQry.LastIndexOf(" ORDER BY ", StringComparison.OrdinalIgnoreCase)
                 Dim lFromPos As Integer = sQry.LastIndexOf(" FROM ", StringComparison.OrdinalIgnoreCase)
@@ -402,7 +402,7 @@ Public Class DataMethods
             sQry &= " OPTION (USE HINT('DISABLE_OPTIMIZER_ROWGOAL')) "
         End If
         oConn = oClientInfo.oDataConn(oClientInfo, nDataSource)
-        oCmd = DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand()
+        oCmd = wfSys.DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand()
         oCmd.CommandType = System.Data.CommandType.Text
         oCmd.Transaction = oClientInfo.oDataConn.oTrn(oClientInfo, nDataSource)
 
@@ -497,7 +497,7 @@ Public Class DataMethods
         sQry = msUnicode(oClientInfo, sQry)
 
         oConn = oClientInfo.oDataConn(oClientInfo, nDataSource)
-        oCmd = DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand
+        oCmd = wfSys.DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand
         oCmd.CommandType = System.Data.CommandType.Text
         oCmd.Transaction = oClientInfo.oDataConn.oTrn(oClientInfo, nDataSource)
 
@@ -568,7 +568,7 @@ Public Class DataMethods
         sQry = msUnicode(oClientInfo, sQry)
 
         oConn = oClientInfo.oDataConn(oClientInfo, nDataSource)
-        oCmd = DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand
+        oCmd = wfSys.DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand
         oCmd.CommandType = System.Data.CommandType.Text
         oCmd.Transaction = oClientInfo.oDataConn.oTrn(oClientInfo, nDataSource)
 
@@ -636,7 +636,7 @@ Public Class DataMethods
         sQry = msUnicode(oClientInfo, sQry)
 
         oConn = oClientInfo.oDataConn(oClientInfo, nDataSource)
-        oCmd = DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand
+        oCmd = wfSys.DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand
         oCmd.CommandType = System.Data.CommandType.Text
         oCmd.Transaction = oClientInfo.oDataConn.oTrn(oClientInfo, nDataSource)
 
@@ -703,7 +703,7 @@ Public Class DataMethods
         sQry = msUnicode(oClientInfo, sQry)
 
         oConn = oClientInfo.oDataConn(oClientInfo, nDataSource)
-        oCmd = DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand
+        oCmd = wfSys.DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand
         oCmd.CommandType = System.Data.CommandType.Text
         oCmd.Transaction = oClientInfo.oDataConn.oTrn(oClientInfo, nDataSource)
 
@@ -769,7 +769,7 @@ Public Class DataMethods
         sQry = msUnicode(oClientInfo, sQry)
 
         oConn = oClientInfo.oDataConn(oClientInfo, nDataSource)
-        oCmd = DataConnection.DBConnection.GetCommand(sQry, oConn)
+        oCmd = wfSys.DataConnection.DBConnection.GetCommand(sQry, oConn)
         oCmd.CommandType = System.Data.CommandType.Text
         oCmd.Transaction = oClientInfo.oDataConn.oTrn(oClientInfo, nDataSource)
 
@@ -873,7 +873,7 @@ Public Class DataMethods
         sQry = msUnicode(oClientInfo, sQry)
 
         oConn = oClientInfo.oDataConn(oClientInfo, nDataSource)
-        oCmd = DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand
+        oCmd = wfSys.DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand
         oCmd.CommandType = System.Data.CommandType.Text
         oCmd.Transaction = oClientInfo.oDataConn.oTrn(oClientInfo, nDataSource)
 
@@ -957,7 +957,7 @@ Public Class DataMethods
             sQry &= " OPTION (USE HINT('DISABLE_OPTIMIZER_ROWGOAL')) "
         End If
         oConn = oClientInfo.oDataConn(oClientInfo, nDataSource)
-        oCmd = DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand()
+        oCmd = wfSys.DataConnection.DBConnection.GetCommand(sQry, oConn) 'oConn.CreateCommand()
         oCmd.CommandType = System.Data.CommandType.Text
         oCmd.Transaction = oClientInfo.oDataConn.oTrn(oClientInfo, nDataSource)
 
@@ -1076,9 +1076,9 @@ Public Class DataMethods
         Dim bWasLocked As Boolean
         Dim sCacheKey As String = msGetCacheKey(sQry, oParams)
         Dim sDatabase As String
-        If nDataSource = wfSys.PublicEnums.wfEnumDataSources.wfDataSourceGlobal Then
+        If nDataSource = wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceGlobal Then
             sDatabase = "wfGlobal"
-        ElseIf nDataSource = wfSys.PublicEnums.wfEnumDataSources.wfDataSourceSystem Then
+        ElseIf nDataSource = wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceSystem Then
             sDatabase = "wfSystem"
         Else
             sDatabase = oClientInfo.oClientProperties.sCurrentDatabase(False)
@@ -1139,9 +1139,9 @@ Public Class DataMethods
         Dim bWasLocked As Boolean
         Dim sCacheKey As String = msGetCacheKey(sQry, oParams)
         Dim sDatabase As String
-        If nDataSource = wfSys.PublicEnums.wfEnumDataSources.wfDataSourceGlobal Then
+        If nDataSource = wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceGlobal Then
             sDatabase = "wfGlobal"
-        ElseIf nDataSource = wfSys.PublicEnums.wfEnumDataSources.wfDataSourceSystem Then
+        ElseIf nDataSource = wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceSystem Then
             sDatabase = "wfSystem"
         Else
             sDatabase = oClientInfo.oClientProperties.sCurrentDatabase(False)
@@ -1187,7 +1187,7 @@ Public Class DataMethods
         Dim paramIndex As Int32
 
         oConn = oClientInfo.oDataConn(oClientInfo, nDataSource)
-        oCmd = DataConnection.DBConnection.GetCommand(sStoredProcName, oConn)
+        oCmd = wfSys.DataConnection.DBConnection.GetCommand(sStoredProcName, oConn)
         oCmd.CommandType = System.Data.CommandType.StoredProcedure
         oCmd.Transaction = oClientInfo.oDataConn.oTrn(oClientInfo, nDataSource)
 
@@ -1247,7 +1247,7 @@ Public Class DataMethods
     ''' <param name="nDataSource"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Shared Function glGetDBValueFromDBFnc(ByVal oClientInfo As ClientInfo, ByVal sScalarFunctionName As String, ByVal paramNames As String(), ByVal paramValues As Object(), ByVal nDataSource As wfSys.PublicEnums.wfEnumDataSources) As Integer
+    Public Shared Function glGetDBValueFromDBFnc(ByVal oClientInfo As ClientInfo, ByVal sScalarFunctionName As String, ByVal paramNames As String(), ByVal paramValues As Object(), ByVal nDataSource As wfSysData.PublicEnums.wfEnumDataSources) As Integer
         Return CInt(goGetDBValueFromDBFnc(oClientInfo, sScalarFunctionName, paramNames, paramValues, nDataSource))
     End Function
 
@@ -1261,7 +1261,7 @@ Public Class DataMethods
     ''' <param name="nDataSource"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Shared Function gcGetDBValueFromDBFnc(ByVal oClientInfo As ClientInfo, ByVal sScalarFunctionName As String, ByVal paramNames As String(), ByVal paramValues As Object(), ByVal nDataSource As wfSys.PublicEnums.wfEnumDataSources) As Decimal
+    Public Shared Function gcGetDBValueFromDBFnc(ByVal oClientInfo As ClientInfo, ByVal sScalarFunctionName As String, ByVal paramNames As String(), ByVal paramValues As Object(), ByVal nDataSource As wfSysData.PublicEnums.wfEnumDataSources) As Decimal
         Return CDec(goGetDBValueFromDBFnc(oClientInfo, sScalarFunctionName, paramNames, paramValues, nDataSource))
     End Function
 
@@ -1275,7 +1275,7 @@ Public Class DataMethods
     ''' <param name="nDataSource"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Shared Function gdGetDBValueFromDBFnc(ByVal oClientInfo As ClientInfo, ByVal sScalarFunctionName As String, ByVal paramNames As String(), ByVal paramValues As Object(), ByVal nDataSource As wfSys.PublicEnums.wfEnumDataSources) As Double
+    Public Shared Function gdGetDBValueFromDBFnc(ByVal oClientInfo As ClientInfo, ByVal sScalarFunctionName As String, ByVal paramNames As String(), ByVal paramValues As Object(), ByVal nDataSource As wfSysData.PublicEnums.wfEnumDataSources) As Double
         Return CDbl(goGetDBValueFromDBFnc(oClientInfo, sScalarFunctionName, paramNames, paramValues, nDataSource))
     End Function
 
@@ -1289,7 +1289,7 @@ Public Class DataMethods
     ''' <param name="nDataSource"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Shared Function gsGetDBValueFromDBFnc(ByVal oClientInfo As ClientInfo, ByVal sScalarFunctionName As String, ByVal paramNames As String(), ByVal paramValues As Object(), ByVal nDataSource As wfSys.PublicEnums.wfEnumDataSources) As String
+    Public Shared Function gsGetDBValueFromDBFnc(ByVal oClientInfo As ClientInfo, ByVal sScalarFunctionName As String, ByVal paramNames As String(), ByVal paramValues As Object(), ByVal nDataSource As wfSysData.PublicEnums.wfEnumDataSources) As String
         Return CStr(goGetDBValueFromDBFnc(oClientInfo, sScalarFunctionName, paramNames, paramValues, nDataSource))
     End Function
 
@@ -1303,7 +1303,7 @@ Public Class DataMethods
     ''' <param name="nDataSource"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Shared Function goGetDBValueFromDBFnc(ByVal oClientInfo As ClientInfo, ByVal sScalarFunctionName As String, ByVal paramNames As String(), ByVal paramValues As Object(), ByVal nDataSource As wfSys.PublicEnums.wfEnumDataSources) As Object
+    Public Shared Function goGetDBValueFromDBFnc(ByVal oClientInfo As ClientInfo, ByVal sScalarFunctionName As String, ByVal paramNames As String(), ByVal paramValues As Object(), ByVal nDataSource As wfSysData.PublicEnums.wfEnumDataSources) As Object
         If Not sScalarFunctionName Like "*?.?*" Then
             Throw New Exception("sScalarFunctionName is not the expected format '[SCHEMA_NAME].[FUNCTION_NAME]' in goGetDBValueFromDBFnc().")
         End If
@@ -1312,7 +1312,7 @@ Public Class DataMethods
         Dim paramIndex As Int32
         Dim retVal As Object = Nothing
 
-        oCmd = DataConnection.DBConnection.GetCommand(sScalarFunctionName, oConn)
+        oCmd = wfSys.DataConnection.DBConnection.GetCommand(sScalarFunctionName, oConn)
         oCmd.CommandType = System.Data.CommandType.StoredProcedure
 
         ' add parameters to SQL command
@@ -1349,7 +1349,7 @@ Public Class DataMethods
         Return retVal
     End Function
 
-    Private Shared Function mbDisalbeRowGoalOptimizer(ByVal oClientInfo As wfSys.ClientInfo) As Boolean
+    Private Shared Function mbDisalbeRowGoalOptimizer(ByVal oClientInfo As wfSysData.ClientInfo) As Boolean
         If oClientInfo.oSessionCache.glGetValue("Webportal", "SQLQueries", "DisableRowGoalOptimzier", 0) = True Then
             Return True
         Else
@@ -1569,7 +1569,7 @@ Public Class DataMethods
 
     Private Shared Function mlGetSQLCheckLevel(oClientInfo As ClientInfo) As Integer
         If oClientInfo Is Nothing Then Return 0
-        Return glGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='SQLSyntaxCheckLevel'", 0, dorrador.Sys.PublicEnums.wfEnumDataSources.wfDataSourceGlobal)
+        Return glGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='SQLSyntaxCheckLevel'", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceGlobal)
     End Function
 #Region "private Methods"
     Private Shared Function msGetCompleteStatement(sFields As String, sTable As String, sClause As String, sGroup As String, sOrder As String) As System.Text.StringBuilder

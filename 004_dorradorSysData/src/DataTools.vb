@@ -1357,7 +1357,7 @@ PROC_ERR:
                         On Error GoTo 0
                         If fldTrg Is Nothing Then
                             ' fld-Name ist in Target nicht vorhanden
-                            LogSysEvent("gbCopyDatabase: Unknown Field " & fldSrc.Name & " in Table " & CStr(colTab.Item(i)), "dorrador", wfEnumEventLogEntryTypes.EventLogEntryTypeWarning, 0)
+                            LogSysEvent("gbCopyDatabase: Unknown Field " & fldSrc.Name & " in Table " & CStr(colTab.Item(i)), "dorrador", wfEnumEventLogEntryTypes.Warning, 0)
                         Else
                             If Not fldTrg.IsReadOnly Then
                                 fldTrg.Value = fldSrc.Value
@@ -1401,16 +1401,16 @@ PROC_ERR:
         For lCount = 0 To rs.Fields.Count - 1
             If Not IsDBNull(rs(lCount).Value) And Not rs(lCount).IsReadOnly And LCase(rs(lCount).Name) <> "rowguid" Then
                 Select Case rs(lCount).Type
-                    Case wfEnumDataTypes.wfTypeInteger, wfEnumDataTypes.wfTypeLong
+                    Case wfEnumDataTypes.wfDataTypeInt, wfEnumDataTypes.wfDataTypeLong
                         sValue = CStr(rs(lCount).Value)
                         sFieldName = rs(lCount).Name
                         If sValue = "true" Or sValue = "True" Then
                             sValue = "-1"
                         End If
-                    Case wfEnumDataTypes.wfTypeDate
+                    Case wfEnumDataTypes.wfDataTypeDate
                         sValue = gsDateTime2Sql(CDate(rs(lCount).Value))
                         sFieldName = rs(lCount).Name
-                    Case wfEnumDataTypes.wfTypeCurrency
+                    Case wfEnumDataTypes.wfDataTypeNumber
                         If IsNumeric(rs(lCount).Value) Then
                             sValue = Str(CDbl(rs(lCount).Value))
                         Else
@@ -1511,19 +1511,19 @@ PROC_ERR:
                         If Not rs(lCount).IsMemo Then
                             If Not (sValue = "" And rs(lCount).IsNullable) Then
                                 Select Case rs(lCount).Type
-                                    Case wfEnumDataTypes.wfTypeInteger
+                                    Case wfEnumDataTypes.wfDataTypeInt
                                         sValue = CStr(glCInt(sValue))
                                         sFieldName = rs(lCount).Name
-                                    Case wfEnumDataTypes.wfTypeLong
+                                    Case wfEnumDataTypes.wfDataTypeLong
                                         sValue = CStr(gqCLong(sValue))
                                         sFieldName = rs(lCount).Name
-                                    Case wfEnumDataTypes.wfTypeDate
+                                    Case wfEnumDataTypes.wfDataTypeDate
                                         sValue = gsDateTime2Sql(gdtCDate(sValue))
                                         sFieldName = rs(lCount).Name
-                                    Case wfEnumDataTypes.wfTypeCurrency
+                                    Case wfEnumDataTypes.wfDataTypeNumber
                                         sValue = Str(gcCCur(sValue))
                                         sFieldName = rs(lCount).Name
-                                    Case wfEnumDataTypes.wfTypeString
+                                    Case wfEnumDataTypes.wfDataTypeString
                                         sValue = gsStr2Sql(sValue)
                                         sFieldName = rs(lCount).Name
                                 End Select
@@ -1688,9 +1688,9 @@ PROC_ERR:
         rs.MoveFirst()
 
         If Not rs.EOF Then
-            If rs(lCol).Type = wfEnumDataTypes.wfTypeInteger OrElse rs(lCol).Type = wfEnumDataTypes.wfTypeLong Then
+            If rs(lCol).Type = wfEnumDataTypes.wfDataTypeInt OrElse rs(lCol).Type = wfEnumDataTypes.wfDataTypeLong Then
                 bNumeric = True
-            ElseIf rs(lCol).Type = wfEnumDataTypes.wfTypeDate Or rs(lCol).Type = wfEnumDataTypes.wfTypeDateTime Then
+            ElseIf rs(lCol).Type = wfEnumDataTypes.wfDataTypeDate Or rs(lCol).Type = wfEnumDataTypes.wfDataTypeDateTime Then
                 bDate = True
             End If
         End If
@@ -1748,9 +1748,9 @@ PROC_ERR:
 
         Try
             If Not rs.EOF Then
-                If rs(asCols(0)).Type = wfEnumDataTypes.wfTypeInteger OrElse rs(asCols(0)).Type = wfEnumDataTypes.wfTypeLong Then
+                If rs(asCols(0)).Type = wfEnumDataTypes.wfDataTypeInt OrElse rs(asCols(0)).Type = wfEnumDataTypes.wfDataTypeLong Then
                     bNumeric = True
-                ElseIf rs(asCols(0)).Type = wfEnumDataTypes.wfTypeDate Or rs(asCols(0)).Type = wfEnumDataTypes.wfTypeDateTime Then
+                ElseIf rs(asCols(0)).Type = wfEnumDataTypes.wfDataTypeDate Or rs(asCols(0)).Type = wfEnumDataTypes.wfDataTypeDateTime Then
                     bDate = True
                 End If
             End If
@@ -1841,7 +1841,7 @@ PROC_ERR:
                 If IsNumeric(sFieldPart) Then
                     sFieldPart = rs(glCInt(sFieldPart)).Name
                 End If
-                oField = New Field(rsGroup, -1, sFunctionName & "_" & sFieldPart, 30, wfEnumDataTypes.wfTypeCurrency)
+                oField = New Field(rsGroup, -1, sFunctionName & "_" & sFieldPart, 30, wfEnumDataTypes.wfDataTypeNumber)
                 colFunctionFields.Add(oField, sFunctionName & "_" & sFieldPart, -1, -1)
                 rsGroup.Fields.Add(oField, sFunctionName & "_" & sFieldPart, -1, -1)
             Next
@@ -2118,7 +2118,7 @@ PROC_ERR:
             End If
         Else
             Select Case lType
-                Case wfEnumDataTypes.wfTypeInteger, wfEnumDataTypes.wfTypeLong
+                Case wfEnumDataTypes.wfDataTypeInt, wfEnumDataTypes.wfDataTypeLong
                     If Not IsNumeric(sSrcValue) Then
                         If sSrcValue <> "" Then
                             sSrcValue = -1
@@ -2127,7 +2127,7 @@ PROC_ERR:
                         End If
                     End If
                     sCmpValue = CStr(CInt(sSrcValue))
-                Case wfEnumDataTypes.wfTypeDate
+                Case wfEnumDataTypes.wfDataTypeDate
                     If Left(sSrcValue, 6) = "DATUM(" Then ' Direkte Eingabe
                         sSrcValue = Mid(sSrcValue, 7)
                         If Len(sSrcValue) > 1 Then
@@ -2142,7 +2142,7 @@ PROC_ERR:
                         sField = "DATEADD(dd, 0, DATEDIFF(dd, 0, " & sField & "))"
                         sCmpValue = gsDate2Sql(sSrcValue)
                     End If
-                Case wfEnumDataTypes.wfTypeCurrency
+                Case wfEnumDataTypes.wfDataTypeNumber
                     If IsNumeric(sSrcValue) Then
                         sCmpValue = Str(CDbl(sSrcValue))
                     Else

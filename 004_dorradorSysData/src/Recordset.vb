@@ -79,25 +79,25 @@ Public Class Recordset
             End Get
         End Property
 
-        Default Public ReadOnly Property Fields(ByVal sName As String) As Field
+        Public ReadOnly Property Fields(ByVal sName As String) As Field
             Get
                 Fields = moFields.Item(sName)
             End Get
         End Property
 
-        Default Public ReadOnly Property Fields(ByVal lIndex As Integer) As Field
+        Public ReadOnly Property Fields(ByVal lIndex As Integer) As Field
             Get
                 Fields = moFields.Item(lIndex)
             End Get
         End Property
 
-        Public ReadOnly Property Item(ByVal sName As String) As Field
+        Default Public ReadOnly Property Item(ByVal sName As String) As Field
             Get
                 Item = Fields(sName)
             End Get
         End Property
 
-        Public ReadOnly Property Item(ByVal lIndex As Integer) As Field
+        Default Public ReadOnly Property Item(ByVal lIndex As Integer) As Field
             Get
                 Item = Fields(lIndex)
             End Get
@@ -244,24 +244,24 @@ Public Class Recordset
 
                     ' #### ADO to wfDataTypes ####
                     Case "Byte", "Int16", "Int32"
-                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfLong
+                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfDataTypeInt
                     Case "Decimal", "Double"
-                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfCurrency
+                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber
 
                     Case "DateTime", "Date"
-                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfDateTime
+                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfDataTypeDateTime
                     Case "Time", "TimeSpan"
-                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfTime
+                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfDataTypeTime
                     Case "Boolean"
-                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfLong
+                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfDataTypeInt
                         colBools.Add(Rc)
                     Case "Byte[]" 'Blob
-                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfBlob
+                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfDataTypeSQLByteArray
 
                     Case "Int64"
-                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfBigInt
+                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfDataTypeLong
                     Case Else '"String"
-                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfString
+                        nDataType = Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfDataTypeString
                 End Select
 
                 oFld = New Sys.Data.Field(Me, Rc, sCN, drSch("ColumnSize"), nDataType)
@@ -301,7 +301,7 @@ Public Class Recordset
             End While
 
         Catch ex As Exception
-            Sys.Tools.BasicFunctions.LogSysEvent("Exception in Recordset.New(): " + Sys.Tools.StringFunctions.vbCrLf() + ex.Message + Sys.Tools.StringFunctions.vbCrLf() + ex.StackTrace, "dorrador", Sys.Tools.wfEnumEventLogEntryTypes.wfEventLogWarning, 0)
+            Sys.Tools.BasicFunctions.LogSysEvent("Exception in Recordset.New(): " + Sys.Tools.StringFunctions.vbCrLf() + ex.Message + Sys.Tools.StringFunctions.vbCrLf() + ex.StackTrace, "dorrador", Sys.Tools.wfEnumEventLogEntryTypes.Warning, 0)
             oDr.Close()
             oDr.Dispose()
             DataMethods.gThrowDBException(Nothing, ex)

@@ -11,7 +11,7 @@ Public Class StoredProc
 
         oCn = oClientInfo.oDataConn(oClientInfo, nDataSource)
 
-        oCm = DataConnection.DBConnection.GetCommand(sStoredProc, oCn)
+        oCm = Sys.DataConnection.DBConnection.GetCommand(sStoredProc, oCn)
 
         oCm.CommandType = System.Data.CommandType.StoredProcedure
         oCm.CommandText = sStoredProc
@@ -40,7 +40,7 @@ Public Class StoredProc
         Dim oParam As System.Data.IDataParameter
 
         'ADO: adInteger
-        oParam = DataConnection.DBConnection.GetParameter(sParameter, System.Data.SqlDbType.Int, 4)
+        oParam = Sys.DataConnection.DBConnection.GetParameter(sParameter, System.Data.SqlDbType.Int, 4)
 
         If bOutput Then
             'ADO: adParamOutput
@@ -70,11 +70,11 @@ Public Class StoredProc
         Dim oParam As System.Data.IDataParameter
 
         If bOutput Then
-            oParam = DataConnection.DBConnection.GetParameter(sParameter, System.Data.SqlDbType.NVarChar, Tools.StringFunctions.Len(sParamValue))
+            oParam = Sys.DataConnection.DBConnection.GetParameter(sParameter, System.Data.SqlDbType.NVarChar, Tools.StringFunctions.Len(sParamValue))
             'ADO: adParamOutput
             oParam.Direction = System.Data.ParameterDirection.Output
         Else
-            oParam = DataConnection.DBConnection.GetParameter(sParameter, System.Data.SqlDbType.NVarChar, Tools.StringFunctions.Len(sValue))
+            oParam = Sys.DataConnection.DBConnection.GetParameter(sParameter, System.Data.SqlDbType.NVarChar, Tools.StringFunctions.Len(sValue))
             'ADO: adParamInput
             oParam.Direction = System.Data.ParameterDirection.Input
         End If
@@ -98,7 +98,7 @@ Public Class StoredProc
         Dim oParam As System.Data.IDataParameter
 
         'ADO: adCurrency
-        oParam = DataConnection.DBConnection.GetParameter(sParameter, System.Data.SqlDbType.Decimal, 8)
+        oParam = Sys.DataConnection.DBConnection.GetParameter(sParameter, System.Data.SqlDbType.Decimal, 8)
 
         If bOutput Then
             'ADO: adParamOutput

@@ -64,7 +64,7 @@ Public Class DynamicObjectTools
 
                     Select Case oField.Type
 
-                        Case objDataTypeFunctions.wfEnumDataTypes.wfDTCurrency
+                        Case objDataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber
                             If bDBIDField Then
                                 If objDataTypeFunctions.IsDBNull(oField.Value) Then
                                     bAddField = True
@@ -76,7 +76,7 @@ Public Class DynamicObjectTools
                             End If
                             sSingleExp = oField.Name & " = " & objDataTypeFunctions.Str(oDynObj.cProp(oField.Name))
 
-                        Case objDataTypeFunctions.wfEnumDataTypes.wfDTLong
+                        Case objDataTypeFunctions.wfEnumDataTypes.wfDataTypeInt
                             If bDBIDField Then
                                 If objDataTypeFunctions.IsDBNull(oField.Value) Then
                                     ' A NULL column changes only if the object has a value. An
@@ -102,7 +102,7 @@ Public Class DynamicObjectTools
                                 sSingleExp = oField.Name & " = " & CStr(oDynObj.lProp(oField.Name))
                             End If
 
-                        Case objDataTypeFunctions.wfEnumDataTypes.wfDTBigInt
+                        Case objDataTypeFunctions.wfEnumDataTypes.wfDataTypeLong
                             If bDBIDField Then
                                 If objDataTypeFunctions.IsDBNull(oField.Value) Then
                                     If ("" <> oDynObj.sProp(oField.Name)) Then
@@ -122,7 +122,7 @@ Public Class DynamicObjectTools
                                 sSingleExp = oField.Name & " = " & CStr(oDynObj.qProp(oField.Name))
                             End If
 
-                        Case objDataTypeFunctions.wfEnumDataTypes.wfDTDateTime
+                        Case objDataTypeFunctions.wfEnumDataTypes.wfDataTypeDateTime
                             If bDBIDField Then
                                 If objDataTypeFunctions.IsDBNull(oField.Value) Then
                                     If ("" <> oDynObj.sProp(oField.Name)) Then
@@ -139,7 +139,7 @@ Public Class DynamicObjectTools
                             ' written again.
                             sSingleExp = oField.Name & " = " & DataTools.gsDateTime2Sql(oDynObj.dtDateOrTimeProp(oField.Name))
 
-                        Case objDataTypeFunctions.wfEnumDataTypes.wfDTBinary
+                        Case objDataTypeFunctions.wfEnumDataTypes.wfDataTypeSQLByteArray
                             ' An empty expression is filtered out below, so binary columns never
                             ' appear in the update.
                             sSingleExp = ""
@@ -353,25 +353,25 @@ Public Class DynamicObjectTools
                 If dorrador.Sys.Tools.StringFunctions.InStr(1, sExcludeFields, "," & oField.Name & ",", True) = 0 Then
 
                     Select Case oField.Type
-                        Case objDataTypeFunctions.wfEnumDataTypes.wfDTCurrency
+                        Case objDataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber
                             Call sbInsertFields.bAppend("," & oField.Name)
                             Call sbInsertValues.bAppend("," & objDataTypeFunctions.Str(oDynObj.cProp(oField.Name)))
 
-                        Case objDataTypeFunctions.wfEnumDataTypes.wfDTLong
+                        Case objDataTypeFunctions.wfEnumDataTypes.wfDataTypeInt
                             Call sbInsertFields.bAppend("," & oField.Name)
                             Call sbInsertValues.bAppend("," & CStr(oDynObj.lProp(oField.Name)))
 
-                        Case objDataTypeFunctions.wfEnumDataTypes.wfDTBigInt
+                        Case objDataTypeFunctions.wfEnumDataTypes.wfDataTypeLong
                             Call sbInsertFields.bAppend("," & oField.Name)
                             Call sbInsertValues.bAppend("," & CStr(oDynObj.qProp(oField.Name)))
 
-                        Case objDataTypeFunctions.wfEnumDataTypes.wfDTDateTime
+                        Case objDataTypeFunctions.wfEnumDataTypes.wfDataTypeDateTime
                             Call sbInsertFields.bAppend("," & oField.Name)
                             Call sbInsertValues.bAppend("," & DataTools.gsDateTime2Sql(oDynObj.dtProp(oField.Name)))
 
                         ' Binary fields are skipped, so they never appear in the column or value
                         ' lists.
-                        Case objDataTypeFunctions.wfEnumDataTypes.wfDTBinary
+                        Case objDataTypeFunctions.wfEnumDataTypes.wfDataTypeSQLByteArray
 
                         Case Else
                             If oField.IsMemo Then
@@ -421,7 +421,7 @@ Public Class DynamicObjectTools
         ' Size 10 a 12-character value keeps its first 10 characters.
         For Each oField As Field In rs.Fields
             If oDynObj.bPropExists(oField.Name) Then
-                If oField.Type = objDataTypeFunctions.wfEnumDataTypes.wfDTString And Not oField.IsMemo Then
+                If oField.Type = objDataTypeFunctions.wfEnumDataTypes.wfDataTypeString And Not oField.IsMemo Then
                     Dim sstr As String = oDynObj.sProp(oField.Name)
                     If (dorrador.Sys.Tools.StringFunctions.Len(sstr) > oField.Size) Then
                         oDynObj.Prop(oField.Name) = dorrador.Sys.Tools.StringFunctions.Left(sstr, oField.Size)
@@ -526,15 +526,15 @@ Public Class DynamicObjectTools
             sValue = ""
         Else
             wfDataType = objDataTypeFunctions.glGetDataType(vntValue)
-            If wfDataType = objDataTypeFunctions.wfEnumDataTypes.wfDTDateTime Then
+            If wfDataType = objDataTypeFunctions.wfEnumDataTypes.wfDataTypeDateTime Then
                 If objDataTypeFunctions.gbDate(vntValue) Then
                     sValue = CStr(objDataTypeFunctions.gdtCDate(CStr(vntValue)))
                 Else
 
                 End If
-            ElseIf (wfDataType = objDataTypeFunctions.wfEnumDataTypes.wfDTLong) OrElse (wfDataType = objDataTypeFunctions.wfEnumDataTypes.wfDTBigInt) Then
+            ElseIf (wfDataType = objDataTypeFunctions.wfEnumDataTypes.wfDataTypeInt) OrElse (wfDataType = objDataTypeFunctions.wfEnumDataTypes.wfDataTypeLong) Then
                 sValue = CStr(vntValue)
-            ElseIf wfDataType = objDataTypeFunctions.wfEnumDataTypes.wfDTCurrency Then
+            ElseIf wfDataType = objDataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber Then
                 If (objDataTypeFunctions.gcRound(CType(vntValue, Decimal), 2) = CDec(vntValue)) Then
                     sValue = dorrador.Sys.Tools.StringFunctions.Format(CDec(vntValue), "#,##0.00")
                 Else

@@ -30,7 +30,7 @@ Public Class FormDocImage
 
 		sType = gsGetDBValue(moPortalInfo.oClientInfo, "DT.DocumentType",
 							 "tddocuments D INNER JOIN tsDocumentTypes DT ON DT.DocumentTypeID = D.DocumentType",
-							 "D.DocumentID=" & lDocumentID, "", PublicEnums.wfEnumDataSources.wfDsDefault)
+							 "D.DocumentID=" & lDocumentID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 		' Other document types produce empty output but still count as success.
 		If sType <> "Image" Then Return True
 		'--- get values from element property
@@ -80,7 +80,7 @@ Public Class FormDocImage
 			If bShowTitle Then
 				sDocumentTitle = gsGetDBValue(moPortalInfo.oClientInfo, "DocumentDesc",
 											  "tdDocuments", "DocumentID=" & lDocumentID, "", _
-											  PublicEnums.wfEnumDataSources.wfDsDefault)
+											  PublicEnums.wfEnumDataSources.wfDataSourceData)
 				If Not String.IsNullOrEmpty(sDocumentTitle) Then
 					sDocumentTitle = Sys.Main.Dictionary.gsTranslateUserLanguage(moPortalInfo.oClientInfo, sDocumentTitle, moPortalInfo.sLanguage)
 					' Quotes become &quot; so the translated title cannot end the attribute

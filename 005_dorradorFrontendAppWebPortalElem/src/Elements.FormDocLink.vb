@@ -115,7 +115,7 @@ Public Class FormDocLink
 		' window.
 		If bLinkInSameWindow Then
 			If "Link" <> gsGetDBValue(moPortalInfo.oClientInfo, "DT.DocumentType", "tdDocuments D INNER JOIN tsDocumentTypes DT ON D.DocumentType=DT.DocumentTypeID",
-					  "D.DocumentID=" & lDocumentID, "", PublicEnums.wfEnumDataSources.wfDsDefault) Then
+					  "D.DocumentID=" & lDocumentID, "", PublicEnums.wfEnumDataSources.wfDataSourceData) Then
 				osHTML.bAppend(" target=""_blank"" ")
 			End If
 		Else

@@ -105,7 +105,7 @@ Public Class FormDocLinkImg
         ' only when LinkInSameWindow is set.
         If bLinkInSameWindow Then
             If "Link" <> gsGetDBValue(moPortalInfo.oClientInfo, "DT.DocumentType", "tdDocuments D INNER JOIN tsDocumentTypes DT ON D.DocumentType=DT.DocumentTypeID",
-                    "D.DocumentID=" & lDocumentID, "", PublicEnums.wfEnumDataSources.wfDsDefault) Then
+                    "D.DocumentID=" & lDocumentID, "", PublicEnums.wfEnumDataSources.wfDataSourceData) Then
                 osHTML.bAppend(" target=""_blank"" ")
             End If
         Else

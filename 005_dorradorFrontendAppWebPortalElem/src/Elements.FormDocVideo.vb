@@ -25,7 +25,7 @@ Public Class FormDocVideo
         lDocumentID = glGetWebPortalParam(moPortalInfo, "DocumentID")
         If lDocumentID = 0 Then Return True
 
-        sPath = gsGetDBValue(moPortalInfo.oClientInfo, "DocumentPath", "tddocuments", "DocumentID=" & lDocumentID, "", PublicEnums.wfEnumDataSources.wfDsDefault)
+        sPath = gsGetDBValue(moPortalInfo.oClientInfo, "DocumentPath", "tddocuments", "DocumentID=" & lDocumentID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         'the Videoelement supports the following video-formats: .mp4, .webm, .ogg
         'in case of other formats => do NOT deliver anything

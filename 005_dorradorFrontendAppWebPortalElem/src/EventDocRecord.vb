@@ -52,7 +52,7 @@ Public Class EventDocRecord
 
 									lDocumentID = oRS("WPParamField").lValue
 
-									Dim lPrivateDocID As Integer = glGetDBValue(oClientInfo, "PrivateDocID", "tdDocuments", "DocumentID=" & lDocumentID, 0, PublicEnums.wfEnumDataSources.wfDsDefault)
+									Dim lPrivateDocID As Integer = glGetDBValue(oClientInfo, "PrivateDocID", "tdDocuments", "DocumentID=" & lDocumentID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 									' A PrivateDocID of 0 or -1 counts as not private, so the
 									' record stays visible without any permission check.

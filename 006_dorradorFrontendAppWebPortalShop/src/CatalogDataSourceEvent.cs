@@ -27,7 +27,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
             if (oPortalInfo == null)
                 return;
             // Without approvals the clause is left untouched, so all catalogs stay visible.
-            if (DataMethods.gbGetDBValue(oPortalInfo.oClientInfo, "UseApprovals", "tdWPPortals", "PortalID=" + oPortalInfo.lPortalID.ToString(), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DataSourceCentral))
+            if (DataMethods.gbGetDBValue(oPortalInfo.oClientInfo, "UseApprovals", "tdWPPortals", "PortalID=" + oPortalInfo.lPortalID.ToString(), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                 oDO.set_Prop("Clause", ShopFunctions.gsGetCatalogApprovalClause(oPortalInfo));
         }
 

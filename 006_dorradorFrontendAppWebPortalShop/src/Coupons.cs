@@ -47,7 +47,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
         {
             // MaxCouponAmount: 0 blocks redemption entirely, a positive value caps coupons per
             // cart, and a negative value skips the cap and the cart-type-1 lookup.
-            int lMaxCouponAmount = DataMethods.glGetDBValue(oPortalInfo.oClientInfo, "MaxCouponAmount", "tdWPShops", "ShopID=" + ShopFunctions.glGetCurrentShopID(oPortalInfo).ToString(), 0, PublicEnums.wfEnumDataSources.DataSourceCentral);
+            int lMaxCouponAmount = DataMethods.glGetDBValue(oPortalInfo.oClientInfo, "MaxCouponAmount", "tdWPShops", "ShopID=" + ShopFunctions.glGetCurrentShopID(oPortalInfo).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lMaxCouponAmount == 0)
             {
                 oPortalInfo.oClientInfo.oErrors.bAdd(Dictionary.gsTranslateUserLanguage(oPortalInfo.oClientInfo, "Es können zur Zeit leider keine Gutscheine eingelöst werden.", oPortalInfo.sLanguage));
@@ -72,7 +72,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
                 }
 
                 // Im Warenkorb bereits vorhandene Gutscheine zählen
-                int iCouponPos = DataMethods.glGetDBCount(oPortalInfo.oClientInfo, "tdWPShoppingCartPos", "ShoppingCartID=" + lShoppingCartID.ToString() + " AND CouponNumberID > 0", "*", PublicEnums.wfEnumDataSources.DataSourceCentral);
+                int iCouponPos = DataMethods.glGetDBCount(oPortalInfo.oClientInfo, "tdWPShoppingCartPos", "ShoppingCartID=" + lShoppingCartID.ToString() + " AND CouponNumberID > 0", "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // Example: with a limit of 2 and two coupon positions already in the cart, a third
                 // coupon is rejected.
@@ -112,7 +112,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
             DataMethods2.glDBUpdate(oClientInfo, "tdWPShoppingCartPos", "CouponNumberID=" + lNumberID.ToString() + ",TextInfo=" + DataTools.gsStr2Sql(sCouponNumber), "PosID=" + lPosID.ToString());
 
             // Warenkorb neu berechnen
-            lShoppingCartID = DataMethods.glGetDBValue(oClientInfo, "ShoppingCartID", "tdWPShoppingCartPos", "PosID=" + lPosID.ToString(), 0, PublicEnums.wfEnumDataSources.DataSourceCentral);
+            lShoppingCartID = DataMethods.glGetDBValue(oClientInfo, "ShoppingCartID", "tdWPShoppingCartPos", "PosID=" + lPosID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             ShoppingCartFunctions.gbRecalcShoppingCart(oPortalInfo, lShoppingCartID);
 
             return true;
@@ -125,7 +125,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
         public static decimal gcGetCouponPrice(PortalInfo oPortalInfo, int lCouponNumberID, decimal cPosSum, bool bNetPrices, int lTaxKey, string sCurrUnit)
         {
             decimal cCouponValue;
-            if (3 == DataMethods.glGetDBValue(oPortalInfo.oClientInfo, "MultiUse", "tdCouponNumbers INNER JOIN tdCoupons ON tdCoupons.CouponID=tdCouponNumbers.CouponID", "NumberID = " + lCouponNumberID.ToString(), 0, PublicEnums.wfEnumDataSources.DataSourceCentral))
+            if (3 == DataMethods.glGetDBValue(oPortalInfo.oClientInfo, "MultiUse", "tdCouponNumbers INNER JOIN tdCoupons ON tdCoupons.CouponID=tdCouponNumbers.CouponID", "NumberID = " + lCouponNumberID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 cCouponValue = CouponNumberMethods.gcGetCurrentCouponNumberValue(oPortalInfo.oClientInfo, lCouponNumberID);
             else
                 cCouponValue = CouponMethods.gcGetCouponPrice(oPortalInfo.oClientInfo, lCouponNumberID, cPosSum, bNetPrices, lTaxKey, sCurrUnit);

@@ -59,7 +59,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
                         lAddressID = oPortalInfo.oLogInInfo.lAddressID;
                     else
                     {
-                        lAddressID = DataMethods.glGetDBValue(oClientInfo, "DeliveryAddressID", "tdWPShoppingCarts", "ShoppingCartID=" + lShoppingCartID.ToString(), 0, PublicEnums.wfEnumDataSources.DataSourceCentral);
+                        lAddressID = DataMethods.glGetDBValue(oClientInfo, "DeliveryAddressID", "tdWPShoppingCarts", "ShoppingCartID=" + lShoppingCartID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (lAddressID == 0)
                             lAddressID = oPortalInfo.oLogInInfo.lAddressID;
                     }
@@ -73,7 +73,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
                         lAddressID = oPortalInfo.oLogInInfo.lAddressID;
                     else
                     {
-                        lAddressID = DataMethods.glGetDBValue(oClientInfo, "PaymentAddressID", "tdWPShoppingCarts", "ShoppingCartID=" + lShoppingCartID.ToString(), 0, PublicEnums.wfEnumDataSources.DataSourceCentral);
+                        lAddressID = DataMethods.glGetDBValue(oClientInfo, "PaymentAddressID", "tdWPShoppingCarts", "ShoppingCartID=" + lShoppingCartID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (lAddressID == 0)
                             lAddressID = oPortalInfo.oLogInInfo.lAddressID;
                     }
@@ -90,14 +90,14 @@ namespace dorrador.FrontendApp.WebPortal.Shop
                 case "CartDeliveryAddress":
                     lShoppingCartID = ShoppingCartFunctions.glGetCurrentShoppingCart(oPortalInfo);
                     if (lShoppingCartID != 0)
-                        lAddressID = DataMethods.glGetDBValue(oClientInfo, "DeliveryAddressID", "tdWPShoppingCarts", "ShoppingCartID=" + lShoppingCartID.ToString(), 0, PublicEnums.wfEnumDataSources.DataSourceCentral);
+                        lAddressID = DataMethods.glGetDBValue(oClientInfo, "DeliveryAddressID", "tdWPShoppingCarts", "ShoppingCartID=" + lShoppingCartID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     oDO.set_Prop("ItemClause", "tdAddresses.AddressID=" + lAddressID.ToString());
 
                     break;
                 case "CartPaymentAddress":
                     lShoppingCartID = ShoppingCartFunctions.glGetCurrentShoppingCart(oPortalInfo);
                     if (lShoppingCartID != 0)
-                        lAddressID = DataMethods.glGetDBValue(oClientInfo, "PaymentAddressID", "tdWPShoppingCarts", "ShoppingCartID=" + lShoppingCartID.ToString(), 0, PublicEnums.wfEnumDataSources.DataSourceCentral);
+                        lAddressID = DataMethods.glGetDBValue(oClientInfo, "PaymentAddressID", "tdWPShoppingCarts", "ShoppingCartID=" + lShoppingCartID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     oDO.set_Prop("ItemClause", "tdAddresses.AddressID=" + lAddressID.ToString());
 
                     break;
@@ -108,7 +108,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
                         oDO.set_Prop("ItemClause", "1=2");
                     else
                     {
-                        sCondition = DataMethods.gsGetDBValue(oClientInfo, "ShipmentCondition", "tdWPShoppingCarts", "ShoppingCartID=" + lShoppingCartID.ToString(), "", PublicEnums.wfEnumDataSources.DataSourceCentral);
+                        sCondition = DataMethods.gsGetDBValue(oClientInfo, "ShipmentCondition", "tdWPShoppingCarts", "ShoppingCartID=" + lShoppingCartID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         oDO.set_Prop("ItemClause", "tdShipmentConditions.ShipmentCondName=" + DataTools.gsStr2Sql(sCondition));
                     }
 
@@ -119,7 +119,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
                         oDO.set_Prop("ItemClause", "1=2");
                     else
                     {
-                        lConditionID = DataMethods.glGetDBValue(oClientInfo, "PaymentCondition", "tdWPShoppingCarts", "ShoppingCartID=" + lShoppingCartID.ToString(), 0, PublicEnums.wfEnumDataSources.DataSourceCentral);
+                        lConditionID = DataMethods.glGetDBValue(oClientInfo, "PaymentCondition", "tdWPShoppingCarts", "ShoppingCartID=" + lShoppingCartID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         oDO.set_Prop("ItemClause", "tdPaymentConditions.ConditionID=" + lConditionID.ToString());
                     }
                     break;
@@ -228,7 +228,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
                     int lShopID = ShopFunctions.glGetCurrentShopID(oPortalInfo);
                     // The setting is read as text and converted, so an empty value becomes 0 and
                     // empties the list.
-                    int lOldPriceListID = DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oPortalInfo.oClientInfo, "OldPriceListID", "tdWPShops", "ShopID=" + lShopID.ToString(), "", PublicEnums.wfEnumDataSources.DataSourceCentral));
+                    int lOldPriceListID = DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oPortalInfo.oClientInfo, "OldPriceListID", "tdWPShops", "ShopID=" + lShopID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData));
                     if (lOldPriceListID == 0)
                         oDO.set_Prop("Clause", "1=2");
                     else
@@ -262,7 +262,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
                     int lCatalogID = Toolfunctions.glGetWebPortalParam(oPortalInfo, "CurrentCatalogID");
                     if (lCatalogID != 0)
                     {
-                        string sCatalogTree = DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" + lCatalogID.ToString(), "", PublicEnums.wfEnumDataSources.DataSourceCentral);
+                        string sCatalogTree = DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" + lCatalogID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (sCatalogTree.bIsNotNullOrEmpty())
                         {
                             // Each tree level is four characters plus a dot, so "____." matches
@@ -291,17 +291,17 @@ namespace dorrador.FrontendApp.WebPortal.Shop
 
                     // Without a current catalog, "____." is read but not used in the shown clause.
                     if (iCurrentCatalogID > 0)
-                        sCatTree = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" + iCurrentCatalogID.ToString(), "", PublicEnums.wfEnumDataSources.DataSourceCentral);
+                        sCatTree = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" + iCurrentCatalogID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     else
                         sCatTree = "____.";
 
                     string sProductApproval;
                     string condition = string.Empty;
-                    if (DataMethods.gbGetDBValue(oPortalInfo.oClientInfo, "UseApprovals", "tdWPPortals", "PortalID=" + oPortalInfo.lPortalID.ToString(), false, PublicEnums.wfEnumDataSources.DataSourceCentral))
+                    if (DataMethods.gbGetDBValue(oPortalInfo.oClientInfo, "UseApprovals", "tdWPPortals", "PortalID=" + oPortalInfo.lPortalID.ToString(), false, PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         int iCustomerID;
                         iCustomerID = ProductFunctions.glGetTemplateCustomer(oPortalInfo);
-                        string sCustomerGroup = DataMethods.gsGetDBValueCache(oPortalInfo.oClientInfo, "CustomerGroup", "tdCustomers", "CustomerID=" + iCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.DataSourceCentral);
+                        string sCustomerGroup = DataMethods.gsGetDBValueCache(oPortalInfo.oClientInfo, "CustomerGroup", "tdCustomers", "CustomerID=" + iCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         /*если у товара установлена галочка "Требуется разрешение" 
                             , то проверяется находится ли он в разрешенных.
                             иначе выводимв категориях товары, которые не требуют "Требуется Разрешение"

@@ -59,7 +59,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
                 case 109:
                 case 110:
                     int lShopID = ShopFunctions.glGetCurrentShopID(oPortalInfo);
-                    int lOrderPriceListID = DataMethods.glGetDBValue(oClientInfo, "OrderPriceList", "tdWPShops", "ShopID=" + lShopID.ToString(), 0, PublicEnums.wfEnumDataSources.DataSourceCentral);
+                    int lOrderPriceListID = DataMethods.glGetDBValue(oClientInfo, "OrderPriceList", "tdWPShops", "ShopID=" + lShopID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // Price sorting needs a configured order price list; otherwise the sort is
                     // cleared.
                     if (lOrderPriceListID == 0)

@@ -31,7 +31,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
                     {
                         // A missing or non-numeric position yields product ID 0, and the link is
                         // still rewritten.
-                        int lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdWPShoppingCartPos", "PosID=" + DataTypeFunctions.glCInt(sID).ToString(), 0, PublicEnums.wfEnumDataSources.DataSourceCentral);
+                        int lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdWPShoppingCartPos", "PosID=" + DataTypeFunctions.glCInt(sID).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         oDO.set_Prop("Name", "ProductID");
                         oDO.set_Prop("ID", lProductID);
                     }

@@ -43,7 +43,7 @@ namespace dorraDor.FrontendSystem.Permission
                 sEntity = Mid(sPermissionName, lPos + 1);
                 // The entity name itself is the fallback, so an entity missing from tsEntities is
                 // still described by its own name.
-                sDescription = DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsEntities", "EntityName=" + sEntity.gs2Sql(), sEntity, wfEnumDataSources.PrimaryDatasource);
+                sDescription = DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsEntities", "EntityName=" + sEntity.gs2Sql(), sEntity, wfEnumDataSources.wfDataSourceData);
 
                 // Products always get a fixed label, whatever tsEntities stores for them.
                 if (sEntity.ToLower() == "products")
@@ -55,7 +55,7 @@ namespace dorraDor.FrontendSystem.Permission
                     // When more than one entity shares the same description, the entity name is
                     // appended, e.g. "Orders_SalesOrders", so the entries stay distinguishable in
                     // the list.
-                    if (DataMethods.glGetDBCount(oClientInfo, "tsEntities", "ItemDescription=" + DataTools.gsStr2Sql(sDescription), "*", wfEnumDataSources.PrimaryDatasource) > 1)
+                    if (DataMethods.glGetDBCount(oClientInfo, "tsEntities", "ItemDescription=" + DataTools.gsStr2Sql(sDescription), "*", wfEnumDataSources.wfDataSourceData) > 1)
                     {
                         sDescription = sDescription + "_" + sEntity;
                     }
@@ -83,11 +83,11 @@ namespace dorraDor.FrontendSystem.Permission
                 // The initials are treated as a group (UserType -1) whenever they match a row in
                 // tsUserGroups; otherwise they count as a single user (UserType 0). This type is
                 // part of the key in every permission table below.
-                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserIni.gs2Sql(), "", wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty()) sType = "-1"; else sType = "0";
+                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserIni.gs2Sql(), "", wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty()) sType = "-1"; else sType = "0";
 
                 // The duplicate check uses the same four columns that the insert writes: user,
                 // type, division and permission name.
-                if (DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsSecDataPermissionUsers", "UserName=" + sUserIni.gs2Sql() + " AND UserType=" + sType .glCInt()+ " AND DivisionNr=" + sDiv.glCInt() + " AND PermissionName=" + sPermName.gs2Sql(), "", wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty())
+                if (DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsSecDataPermissionUsers", "UserName=" + sUserIni.gs2Sql() + " AND UserType=" + sType .glCInt()+ " AND DivisionNr=" + sDiv.glCInt() + " AND PermissionName=" + sPermName.gs2Sql(), "", wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty())
                 {
                     return 1; //User-group already has permission
                 }
@@ -98,7 +98,7 @@ namespace dorraDor.FrontendSystem.Permission
                     sSql = Replace(sSql, "$2$", sDiv.glCInt(), sCompare: true);
                     sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(), sCompare: true);
                     sSql = Replace(sSql, "$4$", sType.glCInt(), sCompare:true);
-                    if (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.SecondaryDatasource) > 0)
+                    if (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0)
                         return -1;  //failed to add new user group permissions
                     else
                         return 0; // new user group permission sucessfully added
@@ -129,9 +129,9 @@ namespace dorraDor.FrontendSystem.Permission
                 Recordset MethodDatas;
                 string sType = "";
 
-                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserIni.gs2Sql(), "", wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty()) sType = "-1"; else sType = "0";
+                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserIni.gs2Sql(), "", wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty()) sType = "-1"; else sType = "0";
 
-                if (DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsSecTaskPermissionUsers", "UserName=" + sUserIni.gs2Sql() + " AND UserType=" + sType.glCInt() + " AND DivisionNr=" + sDiv.glCInt() + " AND PermissionName=" + sPermName.gs2Sql(), "", wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty())
+                if (DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsSecTaskPermissionUsers", "UserName=" + sUserIni.gs2Sql() + " AND UserType=" + sType.glCInt() + " AND DivisionNr=" + sDiv.glCInt() + " AND PermissionName=" + sPermName.gs2Sql(), "", wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty())
                 {
                     return 1; //User-group already has permission
                 }
@@ -149,7 +149,7 @@ namespace dorraDor.FrontendSystem.Permission
                                              + " WHERE EntityName =" + Mid(sPermName, 8).gs2Sql()
                                              + " group by EntityName, MethodName,MethodIndex,MethodDesc";
 
-                        MethodDatas = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQLMethods, wfEnumDataSources.PrimaryDatasource);
+                        MethodDatas = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQLMethods, wfEnumDataSources.wfDataSourceData);
                         while (MethodDatas.EOF == false)
                         {
                             // Any existing row for the child is deleted first, so granting the
@@ -165,7 +165,7 @@ namespace dorraDor.FrontendSystem.Permission
                             sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(),sCompare:true);
                             sSql = Replace(sSql, "$4$", sType.glCInt(), sCompare: true);
                             sSql = Replace(sSql, "$5$", "0",sCompare: true);
-                            DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.SecondaryDatasource);
+                            DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData);
 
                             MethodDatas.MoveNext();
                         }
@@ -179,7 +179,7 @@ namespace dorraDor.FrontendSystem.Permission
                         SqlClause1 = "ItemParent LIKE " + (Mid(sPermName, 11) + "%").gs2Sql();
 
                         MethodDatas = DataMethods.grsGetDBRecordset(oClientInfo, "('WorkPlace_'+ItemID) as sIndex, ItemDescription as PermissionDesc",
-                                                                                        "tsMenuTree", SqlClause1, "", "ItemIndex", iSource: wfEnumDataSources.PrimaryDatasource);
+                                                                                        "tsMenuTree", SqlClause1, "", "ItemIndex", iSource: wfEnumDataSources.wfDataSourceData);
                         while (MethodDatas.EOF == false)
                         {
                             // As with entity methods, existing child rows are deleted first so
@@ -193,7 +193,7 @@ namespace dorraDor.FrontendSystem.Permission
                             sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(), sCompare: true);
                             sSql = Replace(sSql, "$4$", sType.glCInt(), sCompare: true);
                             sSql = Replace(sSql, "$5$", "0", sCompare: true);
-                            DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.SecondaryDatasource);
+                            DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData);
 
                             MethodDatas.MoveNext();
                         }
@@ -209,7 +209,7 @@ namespace dorraDor.FrontendSystem.Permission
                     sSql = Replace(sSql, "$4$", sType.glCInt(), sCompare: true);
                     sSql = Replace(sSql, "$5$", "0",sCompare:true);
                     
-                    if (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.SecondaryDatasource) > 0)
+                    if (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0)
                         return -1;  //failed to add new user group permissions
                     else
                         return 0; // new user group permission sucessfully added
@@ -235,7 +235,7 @@ namespace dorraDor.FrontendSystem.Permission
                 Recordset MethodDatas;
                 string sType = "";
 
-                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserInitials.gs2Sql(), "", wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty())
+                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserInitials.gs2Sql(), "", wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty())
                     sType = "-1";
                 else
                     sType = "0";
@@ -251,7 +251,7 @@ namespace dorraDor.FrontendSystem.Permission
                                    + " WHERE EntityName =" + Mid(sPermissionName, 8).gs2Sql()
                                    + " group by EntityName, MethodName,MethodIndex,MethodDesc";
 
-                    MethodDatas = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQLMethods, wfEnumDataSources.PrimaryDatasource);
+                    MethodDatas = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQLMethods, wfEnumDataSources.wfDataSourceData);
 
                     while( MethodDatas.EOF == false)
                     {
@@ -271,7 +271,7 @@ namespace dorraDor.FrontendSystem.Permission
                     sSqlClause = "ItemParent LIKE " + (Mid(sPermissionName, 11) + "%").gs2Sql();
 
                     MethodDatas = DataMethods.grsGetDBRecordset(oClientInfo, "('WorkPlace_'+ItemID) as sIndex, ItemDescription as PermissionDesc",
-                                                                "tsMenuTree", sSqlClause, "", "ItemIndex", iSource: wfEnumDataSources.PrimaryDatasource);
+                                                                "tsMenuTree", sSqlClause, "", "ItemIndex", iSource: wfEnumDataSources.wfDataSourceData);
                     
                     while(MethodDatas.EOF == false)
                     {
@@ -321,7 +321,7 @@ namespace dorraDor.FrontendSystem.Permission
                     sValue = oNode.selectSingleNode(sField[i]).text;
                     // Acts as an upsert: an existing property is updated, a missing one is
                     // inserted. The value is always stored as text.
-                    if (DataMethods.gsGetDBValue(oClientInfo, "PropertyName", "tsSecBaseData", "PropertyName=" + sProp[i].gs2Sql(), "", wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty())
+                    if (DataMethods.gsGetDBValue(oClientInfo, "PropertyName", "tsSecBaseData", "PropertyName=" + sProp[i].gs2Sql(), "", wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty())
                     {
                         sSql = "UPDATE tsSecBaseData SET PropertyValue=$1$ WHERE PropertyName=" + sProp[i].gs2Sql();
                         sSql = Replace(sSql, "$1$", sValue.gs2Sql(),sCompare:true);
@@ -362,13 +362,13 @@ namespace dorraDor.FrontendSystem.Permission
                 string sDiv = oNode.selectSingleNode("cboDivision").text;
                 string sType;
 
-                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserIni.gs2Sql(), "", wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty())
+                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserIni.gs2Sql(), "", wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty())
                     sType = "-1";
                 else
                     sType = "0";
 
                 if (DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsSecFieldPermissionUsers", "UserName=" + sUserIni.gs2Sql() + " AND UserType=" + sType.glCInt() + " AND DivisionNr=" + sDiv.glCInt() + " AND PermissionName=" + sPermName.gs2Sql(),
-                                                            "", wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty())
+                                                            "", wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty())
                 {
                     return false; //User-group already has permission
                 }
@@ -380,7 +380,7 @@ namespace dorraDor.FrontendSystem.Permission
                     sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(), sCompare: true);
                     sSql = Replace(sSql, "$4$", sType.glCInt(), sCompare: true);
                     
-                    return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.SecondaryDatasource) > 0);
+                    return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0);
                 }
             }
             catch (Exception e)
@@ -405,10 +405,10 @@ namespace dorraDor.FrontendSystem.Permission
                 string sDiv = oNode.selectSingleNode("cboDivision").text;
                 string sType;
 
-                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserIni.gs2Sql(), "", wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty()) sType = "-1"; else sType = "0";
+                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserIni.gs2Sql(), "", wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty()) sType = "-1"; else sType = "0";
 
                 if (DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsSecRulePermissionUsers", "UserName=" + sUserIni.gs2Sql() + " AND UserType=" + sType.glCInt() + " AND DivisionNr=" + sDiv.glCInt() + " AND PermissionName=" + sPermName.gs2Sql(),
-                                                        "", wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty())
+                                                        "", wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty())
                 {
                     return false; //User-group already has permission
                 }
@@ -425,7 +425,7 @@ namespace dorraDor.FrontendSystem.Permission
                     sSql = Replace(sSql, "$6$", "'" + "0" + "'", sCompare: true);
                     sSql = Replace(sSql, "$7$", "'" + "0" + "'", sCompare: true);
                     
-                    return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.SecondaryDatasource) > 0);
+                    return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0);
                 }
             }
             catch (Exception e)
@@ -450,13 +450,13 @@ namespace dorraDor.FrontendSystem.Permission
                 string sTmp = sPermName;
                 string sType = "";
 
-                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserIni.gs2Sql(), "", wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty())
+                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserIni.gs2Sql(), "", wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty())
                     sType = "-1";
                 else
                     sType = "0";
 
                 if (DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsSecDivisionPermissionUsers", "UserName=" + sUserIni.gs2Sql() + " AND UserType=" + sType.glCInt() + " AND DivisionNr=" + sTmp.glCInt(), "", 
-                                                wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty())
+                                                wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty())
                 {
                     return false; //User-group already has permission
                 }
@@ -468,7 +468,7 @@ namespace dorraDor.FrontendSystem.Permission
                     sSql = Replace(sSql, "$3$", sType.glCInt(), sCompare: true);
                     sSql = Replace(sSql, "$4$", "0", sCompare: true);
                     
-                    return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.SecondaryDatasource) > 0);
+                    return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0);
                 }
             }
             catch (Exception e)
@@ -493,10 +493,10 @@ namespace dorraDor.FrontendSystem.Permission
                 string sTmp = sPermName;
                 string sType = "";
 
-                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserIni.gs2Sql(), "", wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty()) sType = "-1"; else sType = "0";
+                if (DataMethods.gsGetDBValue(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials=" + sUserIni.gs2Sql(), "", wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty()) sType = "-1"; else sType = "0";
 
                 if (DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsSecYearPermissionUsers", "UserName=" + sUserIni.gs2Sql() + " AND UserType=" + sType.glCInt() + " AND FinancialYear=" + sTmp.glCInt(), "", 
-                                            wfEnumDataSources.SecondaryDatasource).bIsNotNullOrEmpty())
+                                            wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty())
                 {
                     return false; //User-group already has permission
                 }
@@ -508,7 +508,7 @@ namespace dorraDor.FrontendSystem.Permission
                     sSql = Replace(sSql, "$3$", sType.glCInt(), sCompare: true);
                     sSql = Replace(sSql, "$4$", "0",sCompare:true);
 
-                    return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.SecondaryDatasource) > 0);
+                    return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0);
                 }
             }
             catch (Exception e)
@@ -574,7 +574,7 @@ namespace dorraDor.FrontendSystem.Permission
                 sSql = Replace(sSql, "$6$", sDivNr.glCInt(), sCompare: true);
                 sSql = Replace(sSql, "$7$", sUserName.gs2Sql(), sCompare: true);
                 
-                return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.SecondaryDatasource) > 0);
+                return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0);
 
             }
             catch (Exception e)
@@ -623,7 +623,7 @@ namespace dorraDor.FrontendSystem.Permission
                 sSql = Replace(sSql, "$2$", sDivNr.glCInt(), sCompare: true);
                 sSql = Replace(sSql, "$3$", sUserName.gs2Sql(), sCompare: true);
 
-                return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.SecondaryDatasource) > 0);
+                return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0);
 
             }
             catch (Exception e)
@@ -682,7 +682,7 @@ namespace dorraDor.FrontendSystem.Permission
                 sSql = Replace(sSql, "$3$", sUserName.gs2Sql(), sCompare: true);
                 sSql = Replace(sSql, "$4$", sPermName.gs2Sql(), sCompare: true);
 
-                return DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.SecondaryDatasource) > 0;
+                return DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0;
 
             }
             catch (Exception e)
@@ -740,7 +740,7 @@ namespace dorraDor.FrontendSystem.Permission
                 // The value is always written as quoted text, including CompareType.
                 sSql = Replace(sSql, "$5$", sStatus.gs2Sql(), sCompare: true);
 
-                return DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.SecondaryDatasource) > 0;
+                return DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0;
 
             }
             catch (Exception e)
@@ -788,7 +788,7 @@ namespace dorraDor.FrontendSystem.Permission
                 sSql = Replace(sSql, "$2$", sPermName.glCInt(), sCompare: true);
                 sSql = Replace(sSql, "$3$", sUserName.gs2Sql(), sCompare: true);
 
-                return DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.SecondaryDatasource) > 0;
+                return DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0;
             }
             catch (Exception e)
             {

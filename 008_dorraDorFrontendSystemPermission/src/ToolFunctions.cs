@@ -41,7 +41,7 @@ namespace dorraDor.FrontendSystem.Permission
                 sSql = "SELECT PermissionName as sIndex, PermissionDesc from tsSecTaskPermissions WHERE PermissionName LIKE 'WorkPlaceIcon_%'";
 
                 rsIconLoop = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql,
-                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
+                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (! rsIconLoop.EOF)
                 {
@@ -51,13 +51,13 @@ namespace dorraDor.FrontendSystem.Permission
                     // "WorkPlaceIcon_", and that text is used as the menu ItemId.
                     sDesc = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", 
                         "ItemParent IS Null AND ItemId=" + dorrador.Sys.Tools.StringFunctions.Mid(sIndex, 15).gs2Sql(),
-                        "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfLocal);
+                        "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
 
                     sDesc1 = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "Edition", "tsMenuTree", 
                         "ItemParent IS Null AND ItemId=" + dorrador.Sys.Tools.StringFunctions.Mid(sIndex, 15).gs2Sql(),
-                        "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfLocal);
+                        "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (sDesc.bIsNullOrEmpty() || ! dorrador.Sys.Permissions.Editions.gbCheckUserEditions(oClientInfo, sDesc1))
                     {
@@ -104,7 +104,7 @@ namespace dorraDor.FrontendSystem.Permission
                 sSql = "SELECT ('Entity_'+EntityName) as sIndex, ItemDescription as PermissionDesc , EditEdition from tsEntities group by EntityName,ItemDescription,EditEdition order by PermissionDesc";
 
                 rsEntitiesLoop = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql, 
-                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfLocal);
+                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (! rsEntitiesLoop.EOF)
                 {
@@ -114,7 +114,7 @@ namespace dorraDor.FrontendSystem.Permission
                     // any single character.
                     if (dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PermissionName", "tsSecTaskPermissions", 
                         "PermissionName LIKE 'EntityMethod[_]" + dorrador.Sys.Tools.StringFunctions.Split(sIndex, "_")[1] + "[_]%'",
-                        "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB).bIsNullOrEmpty())
+                        "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData).bIsNullOrEmpty())
                     {
                         rsEntitiesLoop.Delete();
                     }
@@ -218,7 +218,7 @@ namespace dorraDor.FrontendSystem.Permission
 			sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$2$", sUserName.gs2Sql(), true);
 			sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$3$", (int) ToolFunctions.wfEnumMemberType.IsUser, true);
             dorrador.Sys.Data.Recordset rs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsUserGroupMembers", "MemberName=" + sUserName.gs2Sql() + " and UserGroup=" + sGroup.gs2Sql(),
-                "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
+                "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			if (rs.RecordCount == 0)
 			{
@@ -257,16 +257,16 @@ namespace dorraDor.FrontendSystem.Permission
 			// The user name is resolved to initials from the master source. An unknown name yields
 			// an empty value that is still inserted as given.
 			string sNewGroupUserInitials = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "UserInitials", "TsUsers",
-                "UserName=" + sNewGroupUserName.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfMaster);
+                "UserName=" + sNewGroupUserName.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             bool bGroupExists = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tsUserGroups",
-                "UserGroupInitials=" + sGroup.gs2Sql(), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB) > 0;
+                "UserGroupInitials=" + sGroup.gs2Sql(), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) > 0;
 
             // The error text covers the case where the target is a user and not a group, since it
             // is only checked against tsUserGroups.
             if (! bGroupExists)
 			{
-				oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Einem Benutzer können keine Mitglieder hinzugefügt werden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfError, 0);
+				oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Einem Benutzer können keine Mitglieder hinzugefügt werden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
 			}
 
@@ -277,7 +277,7 @@ namespace dorraDor.FrontendSystem.Permission
 
             dorrador.Sys.Data.Recordset rs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, 
                 "*", "tsUserGroupMembers", "MemberName=" + sNewGroupUserInitials.gs2Sql() + " and UserGroup=" + sGroup.gs2Sql(), 
-                "","", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
+                "","", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// bGroupExists is always true at this point, so only the duplicate check decides
 			// whether the insert happens.
@@ -311,12 +311,12 @@ namespace dorraDor.FrontendSystem.Permission
 			}
 
 			bool bGroupExists = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tsUserGroups",
-                "UserGroupInitials=" + sGroup.gs2Sql(), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB) > 0;
+                "UserGroupInitials=" + sGroup.gs2Sql(), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) > 0;
 
 			if (! bGroupExists)
 			{
                 // Einem Benutzer können keine Mitglieder hinzugefügt werden.
-				oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Einem Benutzer können keine Mitglieder hinzugefügt werden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfError, 0);
+				oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Einem Benutzer können keine Mitglieder hinzugefügt werden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
 			}
 
@@ -364,17 +364,17 @@ namespace dorraDor.FrontendSystem.Permission
 			if (dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "UserGroup", "tsUserGroupMembers", 
                 "UserGroup=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sParentGroup) + " AND MemberName=" +
                 dorrador.Sys.Data.DataTools.gsStr2Sql(sChildGroup) + " AND MemberType=-1",
-                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB))
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
 			{
                 // Die Gruppe ist bereits Mitglied
-                oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Die Gruppe ist bereits Mitglied"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfError, 0);
+                oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Die Gruppe ist bereits Mitglied"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return true;
 			}
 			// überprüft ob in sich selbst eingetragen
 			if (dorrador.Sys.Tools.StringFunctions.LCase(sParentGroup) == dorrador.Sys.Tools.StringFunctions.LCase(sChildGroup))
 			{
 				// Die Gruppe kann nicht in sich selbst eingefügt werden.
-				oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Die Gruppe kann nicht in sich selbst eingefügt werden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfError, 0);
+				oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Die Gruppe kann nicht in sich selbst eingefügt werden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return true;
 			}
 			// überprüft auf Endlosschleife bzw. Ringverkettung
@@ -382,7 +382,7 @@ namespace dorraDor.FrontendSystem.Permission
 			if (functionReturnValue)
 			{
 				// Die Gruppe kann nicht eingefügt werden, da eine Ringverkettung entstehen würde.
-				oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Die Gruppe kann nicht eingefügt werden, da eine Ringverkettung entstehen würde."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfError, 0);
+				oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Die Gruppe kann nicht eingefügt werden, da eine Ringverkettung entstehen würde."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 				return functionReturnValue;
 			}
 			return functionReturnValue;
@@ -400,7 +400,7 @@ namespace dorraDor.FrontendSystem.Permission
 
             dorrador.Sys.Data.Recordset rs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "UserGroup",
                 "tsUserGroupMembers", " MemberName=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sGroup) +
-                " AND MemberType=-1", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
+                " AND MemberType=-1", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			while (! rs.EOF)
 			{
@@ -418,7 +418,7 @@ namespace dorraDor.FrontendSystem.Permission
 		public bool gbCheckIsCurrDBGroup(dorrador.Sys.Data.ClientInfo oClientInfo, ref string sInitials)
 		{
             return dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "UserGroupInitials", "tsUserGroups",
-                "UserGroupInitials=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sInitials), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
+                "UserGroupInitials=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sInitials), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
 		/// <summary>
@@ -452,7 +452,7 @@ namespace dorraDor.FrontendSystem.Permission
 			string sNewGroupUserInitials = msGetInitials(ref oClientInfo, sNewGroupUserName);
 			// bei doppelter Benutzergruppe keine neue Gruppe einfügen
 			if(dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "UserGroupDesc", "tsUserGroups", "UserGroupDesc=" + sNewGroupUserName.gs2Sql(), "",
-                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB).bIsNotNullOrEmpty())
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty())
 			{return "";}
 			
 			sSql = "Insert tsUserGroups (UserGroupInitials,UserGroupDesc) Values ($1$,$2$)";
@@ -503,7 +503,7 @@ namespace dorraDor.FrontendSystem.Permission
 		{
 			// bei doppelter Benutzergruppe keine neue Gruppe einfügen
 			if(dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "UserGroupDesc", "tsUserGroups", "UserGroupDesc=" + sNewGroupUserName.gs2Sql(), "",
-                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB).bIsNotNullOrEmpty())
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty())
 			{
                 return false;
 			}
@@ -572,7 +572,7 @@ namespace dorraDor.FrontendSystem.Permission
 			// maximum of 41, the result is "SA042".
 			sGroupInitials = dorrador.Sys.Tools.StringFunctions.UCase(dorrador.Sys.Tools.StringFunctions.Left(sNewGroupUserName, 2)) + sMaxN + dorrador.Sys.Tools.DataTypeFunctions.gsCStr(rs.get_Fields("MaxNumber").lValue + 1);
 			while (dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "UserInitials", "tsUsers", "UserInitials like " + sGroupInitials.gs2Sql(),
-                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfMaster) && iAdd != 999)
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) && iAdd != 999)
 			{
 				iAdd++;
 				sMaxN = "";
@@ -604,11 +604,11 @@ namespace dorraDor.FrontendSystem.Permission
 				{
 					case -1 :  // Gruppe suchen
 						sTemp = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "UserGroupDesc", "tsUserGroups", "UserGroupInitials=" + sIndex.gs2Sql(), "",
-                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
+                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						break;
 					case 0 :  // Benutzer suchen
 						sTemp = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsDatabaseUsers", "UserInitials=" + sIndex.gs2Sql(), "",
-                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
+                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						break;
 					default : 
 						sTemp = "";
@@ -636,11 +636,11 @@ namespace dorraDor.FrontendSystem.Permission
 				{
 					case -1 :  // Gruppe lesen
 						sTemp = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "UserGroupDesc", "tsUserGroups", "UserGroupInitials=" + sIndex.gs2Sql(), "",
-                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
+                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						break;
 					case 0 :  // Benutzer lesen
 						sTemp = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsDatabaseUsers", "UserInitials=" + sIndex.gs2Sql(), "",
-                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
+                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						break;
 					default : 
 						sTemp = "";
@@ -805,13 +805,13 @@ namespace dorraDor.FrontendSystem.Permission
                         sCond = "(UserName=" + sUserGroupInitials.gs2Sql() + " OR UserName IN (" + sGroups + ") ) AND UserType=" + dorrador.Sys.Tools.DataTypeFunctions.gsCStr(nUserType);
                     }
 				
-					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecDataPermissionUsers", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
-					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecTaskPermissionUsers", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
-					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecFieldPermissionUsers", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
-					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecDivisionPermissionUsers", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
-					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecYearPermissionUsers", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
-					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecRulePermissionUsers", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
-					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecItemApprovals", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
+					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecDataPermissionUsers", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecTaskPermissionUsers", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecFieldPermissionUsers", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecDivisionPermissionUsers", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecYearPermissionUsers", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecRulePermissionUsers", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecItemApprovals", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				dorrador.Sys.Tools.DynamicObject oParameters = new dorrador.Sys.Tools.DynamicObject();
 				oParameters.set_Prop("UserGroupInitials", (object) sUserGroupInitials);
@@ -841,11 +841,11 @@ namespace dorraDor.FrontendSystem.Permission
             
 			if (sParentUserGroupInitials == csMasterGroup) { 
 				sParentUserGroupDesc = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "UserGroupDesc", "tsUserGroups", "UserGroupInitials="+dorrador.Sys.Data.DataTools.gsStr2Sql(sParentUserGroupInitials), "",
-                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB));
+                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 			} else
 			{
 				sParentUserGroupDesc = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "UserGroupDesc", "tsUserGroups", "UserGroupInitials="+dorrador.Sys.Data.DataTools.gsStr2Sql(sParentUserGroupInitials), "",
-                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
+                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			}
 
             return "<wfTreeView>"+ dorrador.Sys.Tools.StringFunctions.vbCrLf()+
@@ -908,11 +908,11 @@ namespace dorraDor.FrontendSystem.Permission
 					
                         sTemp =  dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "UserGroupDesc", "tsUserGroups", 
                             "UserGroupInitials=" + dorrador.Sys.Data.DataTools.gsStr2Sql(rs.get_Fields("MemberName").sValue), "",
-                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
+                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         if (dorrador.Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "InActive", "tsUserGroups",
                             "UserGroupInitials=" + dorrador.Sys.Data.DataTools.gsStr2Sql(rs.get_Fields("MemberName").sValue), false,
-                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB)) { 
+                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) { 
                             sTemp += " ("+ dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Inaktiv")+")";
                         }
                         sReturn.bAppend(dorrador.Sys.Xml.XmlFunctions.gsXMLEncode(sTemp));
@@ -936,10 +936,10 @@ namespace dorraDor.FrontendSystem.Permission
 					
                     sTemp = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "UserGroupDesc", "tsUserGroups",
                         "UserGroupInitials=" + dorrador.Sys.Data.DataTools.gsStr2Sql(rs.get_Fields("MemberName").sValue), "",
-                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB);
+                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (dorrador.Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "InActive", "tsUserGroups",
                         "UserGroupInitials=" + dorrador.Sys.Data.DataTools.gsStr2Sql(rs.get_Fields("MemberName").sValue), false,
-                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDB))
+                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         sTemp += " (" + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Inaktiv") + ")";
                     }

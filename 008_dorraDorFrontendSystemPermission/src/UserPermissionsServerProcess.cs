@@ -116,7 +116,7 @@ namespace dorraDor.FrontendSystem.Permission
         case "Division":
           sWhere = "UserName=" + DataTools.gsStr2Sql(sUser) + " AND UserType=" + lUserType;
           sPermTypeDesc = Dictionary.gsTranslate(oClientInfo, "Betriebsstätte");
-          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "DivisionNr,UserRight", "tsSecDivisionPermissionUsers", sWhere,"","",PublicEnums.wfEnumDataSources.DBS_PRIMARY);
+          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "DivisionNr,UserRight", "tsSecDivisionPermissionUsers", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
           while (!oRecordset.EOF)
           {
             sDivision = oRecordset["DivisionNr"].sValue;
@@ -129,7 +129,7 @@ namespace dorraDor.FrontendSystem.Permission
         case "Year":
           sWhere = "UserName=" + DataTools.gsStr2Sql(sUser) + " AND UserType=" + lUserType;
           sPermTypeDesc = Dictionary.gsTranslate(oClientInfo, "Geschäftsjahr");
-          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "FinancialYear,UserRight", "tsSecYearPermissionUsers", sWhere,"","",PublicEnums.wfEnumDataSources.DBS_PRIMARY);
+          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "FinancialYear,UserRight", "tsSecYearPermissionUsers", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
           while (!oRecordset.EOF)
           {
             sDivision = oRecordset["FinancialYear"].sValue;
@@ -151,7 +151,7 @@ namespace dorraDor.FrontendSystem.Permission
             " "
             );
           sPermTypeDesc = Dictionary.gsTranslate(oClientInfo, "Funktionalitäten");
-          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRight,pu.DivisionNr", "tsSecTaskPermissionUsers pu INNER JOIN tsSecTaskPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.DBS_PRIMARY);
+          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRight,pu.DivisionNr", "tsSecTaskPermissionUsers pu INNER JOIN tsSecTaskPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
           while (!oRecordset.EOF)
           {
             sDivision = oRecordset["PermissionDesc"].sValue;
@@ -165,7 +165,7 @@ namespace dorraDor.FrontendSystem.Permission
           sWhere = "pu.UserName=" + DataTools.gsStr2Sql(sUser) + " AND pu.UserType=" + lUserType;
           sWhere = DataTools.gsClauseAnd(sWhere, "p.PermissionName LIKE 'EntityMethod%'");
           sPermTypeDesc = Dictionary.gsTranslate(oClientInfo, "Methoden");
-          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRight,pu.DivisionNr", "tsSecTaskPermissionUsers pu INNER JOIN tsSecTaskPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.DBS_PRIMARY);
+          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRight,pu.DivisionNr", "tsSecTaskPermissionUsers pu INNER JOIN tsSecTaskPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
           while (!oRecordset.EOF)
           {
             string[] _as;
@@ -197,7 +197,7 @@ namespace dorraDor.FrontendSystem.Permission
           sWhere = "pu.UserName=" + DataTools.gsStr2Sql(sUser) + " AND pu.UserType=" + lUserType;
           sWhere = DataTools.gsClauseAnd(sWhere, "p.PermissionName LIKE 'InfoView%'");
           sPermTypeDesc = Dictionary.gsTranslate(oClientInfo, "Infoviews");
-          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRight,pu.DivisionNr", "tsSecTaskPermissionUsers pu INNER JOIN tsSecTaskPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.DBS_PRIMARY);
+          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRight,pu.DivisionNr", "tsSecTaskPermissionUsers pu INNER JOIN tsSecTaskPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
           while (!oRecordset.EOF)
           {
             // Strips the InfoView prefix to get the info view name used for the lookup.
@@ -220,7 +220,7 @@ namespace dorraDor.FrontendSystem.Permission
           sWhere = "pu.UserName=" + DataTools.gsStr2Sql(sUser) + " AND pu.UserType=" + lUserType;
           sWhere = DataTools.gsClauseAnd(sWhere, "p.PermissionName LIKE 'Workplace_%'");
           sPermTypeDesc = Dictionary.gsTranslate(oClientInfo, "Arbeitsplatz");
-          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRight,pu.DivisionNr", "tsSecTaskPermissionUsers pu INNER JOIN tsSecTaskPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.DBS_PRIMARY);
+          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRight,pu.DivisionNr", "tsSecTaskPermissionUsers pu INNER JOIN tsSecTaskPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
           while (!oRecordset.EOF)
           {
             // Strips the workplace prefix and uses the rest as the menu tree key for the
@@ -237,7 +237,7 @@ namespace dorraDor.FrontendSystem.Permission
           sWhere = "pu.UserName=" + DataTools.gsStr2Sql(sUser) + " AND pu.UserType=" + lUserType;
           sWhere = DataTools.gsClauseAnd(sWhere, "p.PermissionName LIKE 'TabAccess_%'");
           sPermTypeDesc = Dictionary.gsTranslate(oClientInfo, "iPad/Tablet");
-          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRight,pu.DivisionNr", "tsSecTaskPermissionUsers pu INNER JOIN tsSecTaskPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.DBS_PRIMARY);
+          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRight,pu.DivisionNr", "tsSecTaskPermissionUsers pu INNER JOIN tsSecTaskPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
           while (!oRecordset.EOF)
           {
             string[] _as;
@@ -261,7 +261,7 @@ namespace dorraDor.FrontendSystem.Permission
           sWhere = "pu.UserName=" + DataTools.gsStr2Sql(sUser) + " AND pu.UserType=" + lUserType;
           sWhere = DataTools.gsClauseAnd(sWhere, "p.PermissionName LIKE 'PhoneAccess_%'");
           sPermTypeDesc = Dictionary.gsTranslate(oClientInfo, "dorrador.Mobile");
-          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRight,pu.DivisionNr", "tsSecTaskPermissionUsers pu INNER JOIN tsSecTaskPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.DBS_PRIMARY);
+          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRight,pu.DivisionNr", "tsSecTaskPermissionUsers pu INNER JOIN tsSecTaskPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
           while (!oRecordset.EOF)
           {
             string[] _as;
@@ -282,7 +282,7 @@ namespace dorraDor.FrontendSystem.Permission
         case "Field":
           sWhere = "pu.UserName=" + DataTools.gsStr2Sql(sUser) + " AND pu.UserType=" + lUserType;
           sPermTypeDesc = Dictionary.gsTranslate(oClientInfo, "Dialogfeld");
-          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRightRead,pu.UserRightUpdate,pu.DivisionNr", "tsSecFieldPermissionUsers pu INNER JOIN tsSecFieldPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.DBS_PRIMARY);
+          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRightRead,pu.UserRightUpdate,pu.DivisionNr", "tsSecFieldPermissionUsers pu INNER JOIN tsSecFieldPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
           while (!oRecordset.EOF)
           {
             sDivision = oRecordset["PermissionDesc"].sValue;
@@ -298,7 +298,7 @@ namespace dorraDor.FrontendSystem.Permission
         case "Data":
           sWhere = "pu.UserName=" + DataTools.gsStr2Sql(sUser) + " AND pu.UserType=" + lUserType;
           sPermTypeDesc = Dictionary.gsTranslate(oClientInfo, "Stammdaten");
-          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRightRead,pu.UserRightUpdate,pu.UserRightDelete,pu.UserRightInsert,pu.DivisionNr", "tsSecDataPermissionUsers pu INNER JOIN tsSecDataPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.DBS_PRIMARY);
+          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,pu.UserRightRead,pu.UserRightUpdate,pu.UserRightDelete,pu.UserRightInsert,pu.DivisionNr", "tsSecDataPermissionUsers pu INNER JOIN tsSecDataPermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
           while (!oRecordset.EOF)
           {
             string[] _as;
@@ -337,7 +337,7 @@ namespace dorraDor.FrontendSystem.Permission
         case "Rule":
           sWhere = "pu.UserName=" + DataTools.gsStr2Sql(sUser) + " AND pu.UserType=" + lUserType;
           sPermTypeDesc = Dictionary.gsTranslate(oClientInfo, "Regeln");
-          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,p.ValueDesc,pu.CompareType,pu.CompareValue,pu.DivisionNr", "tsSecRulePermissionUsers pu INNER JOIN tsSecRulePermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.DBS_PRIMARY);
+          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "p.PermissionName,p.PermissionDesc,p.ValueDesc,pu.CompareType,pu.CompareValue,pu.DivisionNr", "tsSecRulePermissionUsers pu INNER JOIN tsSecRulePermissions p ON p.PermissionName=pu.PermissionName", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
           while (!oRecordset.EOF)
           {
             string sCompareType = "";
@@ -380,7 +380,7 @@ namespace dorraDor.FrontendSystem.Permission
           sPermTypeDesc = Dictionary.gsTranslate(oClientInfo, "Datensatz");
           // Later code reads EntityID and FieldName by position (0 and 1), so the order of this
           // column list must stay as it is.
-          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "EntityID,FieldName,CheckPermissions,CheckDenyPermissions", "tsSecRecordPermissions", sWhere,"","",PublicEnums.wfEnumDataSources.DBS_PRIMARY);
+          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "EntityID,FieldName,CheckPermissions,CheckDenyPermissions", "tsSecRecordPermissions", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
           while (!oRecordset.EOF)
           {
             sDivision = Entities.gsGetEntityName(oClientInfo, oRecordset[0].lValue);
@@ -416,7 +416,7 @@ namespace dorraDor.FrontendSystem.Permission
           sPermTypeDesc = Dictionary.gsTranslate(oClientInfo, "Datensatz schreiben");
           // Same logic as "Record", but it reads the write-permission table. Column positions 0
           // and 1 are used the same way.
-          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "EntityID,FieldName,CheckPermissions,CheckDenyPermissions", "tsSecRecordWritePermissions", sWhere,"","",PublicEnums.wfEnumDataSources.DBS_PRIMARY);
+          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "EntityID,FieldName,CheckPermissions,CheckDenyPermissions", "tsSecRecordWritePermissions", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
           while (!oRecordset.EOF)
           {
             sDivision = Entities.gsGetEntityName(oClientInfo, oRecordset[0].lValue);

@@ -52,7 +52,7 @@ namespace dorraDor.FrontendSystem.Permission
 					User.gbSetUserPreference(oClientInfo, "Workplace_TreeParent", "0", true, false);
 				}
 
-				oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsMenuTree", sFilter, "", "ItemIndex", PublicEnums.wfEnumDataSources.wfDorraDorCacheRequested);
+				oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsMenuTree", sFilter, "", "ItemIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				while (!oRs.EOF)
 				{

@@ -91,7 +91,7 @@ Public Class DocPermissions
 					' fdsDoc(0) and fdsDoc(1) are read by position in this column list, so
 					' reordering the columns swaps address and contact. With no row (EOF) no
 					' access is granted here and the check goes on to approvals.
-					Dim fdsDoc As FastRecordset = DataMethods.gfrsGetFastRecordset(oClientInfo, "PortalAdressID, PortalContactID", "tdDocuments", "DocumentID=" & lDocumentID, "", "", wfEnumDataSources.wfDBSrcFast)
+					Dim fdsDoc As FastRecordset = DataMethods.gfrsGetFastRecordset(oClientInfo, "PortalAdressID, PortalContactID", "tdDocuments", "DocumentID=" & lDocumentID, "", "", wfEnumDataSources.wfDataSourceData)
 					' PERMISSION granted
 					If fdsDoc.EOF = False AndAlso fdsDoc(0).lValue > 0 Then
 						If fdsDoc(0).lValue = lPortalAddressID Then
@@ -107,7 +107,7 @@ Public Class DocPermissions
 				Else
 					Dim bCheck As Boolean
 					' check if Sales Order has the Document being checked...
-					bCheck = DataMethods.gbDBExists(oClientInfo, "1", "tdSalesOrders SO INNER JOIN tdDocumentReferences DR ON SO.OrderID = DR.ReferenceID AND DR.TypeID = 8 ", "SO.OrderID = " & lPortalSalesOrderID & " AND DR.DocumentID = " & lDocumentID & " AND SO.AddressID = " & lPortalAddressID, wfEnumDataSources.wfDBSrcFast)
+					bCheck = DataMethods.gbDBExists(oClientInfo, "1", "tdSalesOrders SO INNER JOIN tdDocumentReferences DR ON SO.OrderID = DR.ReferenceID AND DR.TypeID = 8 ", "SO.OrderID = " & lPortalSalesOrderID & " AND DR.DocumentID = " & lDocumentID & " AND SO.AddressID = " & lPortalAddressID, wfEnumDataSources.wfDataSourceData)
 					If bCheck = True Then
 						Return True
 					End If
@@ -118,7 +118,7 @@ Public Class DocPermissions
 			Dim sCheckUserInitials As String
 			' The UserName column of tdDocuments holds the owner's initials, which is why it
 			' is compared with initials.
-			sCheckUserInitials = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", "DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDBSrcFast)
+			sCheckUserInitials = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", "DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDataSourceData)
 			If sCheckUserInitials = sCurrentUserInitials Then
 				Return True
 			End If
@@ -204,8 +204,8 @@ Public Class DocPermissions
 
 		' Both lookups return 0 when the entity or group name is not found, and 0 is passed on
 		' as the ID.
-		lEntityID = DataMethods.glGetDBValue(oClientInfo, "EntityID", "tsEntities", "EntityName=" & DataTools.gsStr2Sql("DocumentGroups"), 0, wfEnumDataSources.wfDBSrcSystem)
-		lGroupID = DataMethods.glGetDBValue(oClientInfo, "GroupID", "tdDocumentGroups", "DocumentGroupName=" & DataTools.gsStr2Sql(sGroupName), 0, wfEnumDataSources.wfDBSrcFast)
+		lEntityID = DataMethods.glGetDBValue(oClientInfo, "EntityID", "tsEntities", "EntityName=" & DataTools.gsStr2Sql("DocumentGroups"), 0, wfEnumDataSources.wfDataSourceData)
+		lGroupID = DataMethods.glGetDBValue(oClientInfo, "GroupID", "tdDocumentGroups", "DocumentGroupName=" & DataTools.gsStr2Sql(sGroupName), 0, wfEnumDataSources.wfDataSourceData)
 
 		Select Case sAccess
 			Case AccessRightsEnum.PermAll
@@ -231,10 +231,10 @@ Public Class DocPermissions
 		Dim sFolderOwnerInitials As String
 		Dim lEntityID As Integer
 
-		lEntityID = DataMethods.glGetDBValue(oClientInfo, "EntityID", "tsEntities", "EntityName=" & DataTools.gsStr2Sql("DocumentGroupsPersonal"), 0, wfEnumDataSources.wfDBSrcSystem)
+		lEntityID = DataMethods.glGetDBValue(oClientInfo, "EntityID", "tsEntities", "EntityName=" & DataTools.gsStr2Sql("DocumentGroupsPersonal"), 0, wfEnumDataSources.wfDataSourceData)
 
 		' check first if current User is Folder Owner then allow access
-		sFolderOwnerInitials = DataMethods.gsGetDBValue(oClientInfo, "UserInitials", "tdDocumentGroupsPersonal", "GroupID=" & lFolderID, "", wfEnumDataSources.wfDBSrcFast)
+		sFolderOwnerInitials = DataMethods.gsGetDBValue(oClientInfo, "UserInitials", "tdDocumentGroupsPersonal", "GroupID=" & lFolderID, "", wfEnumDataSources.wfDataSourceData)
 		' The folder owner always has access, whatever access level is asked for.
 		If sFolderOwnerInitials = sUserInitials Then
 			Return True
@@ -273,10 +273,10 @@ Public Class DocPermissions
 
 	Public Shared Function gsGetDocOwner(ByVal oClientInfo As ClientInfo, ByVal lDocumentID As Integer) As String
 		Try
-			Dim sUserInitials As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", " DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDBSrcFast)
+			Dim sUserInitials As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", " DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDataSourceData)
 			' tsUsers is looked up by the initials stored as the document's UserName.
-			Dim sUserName As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", " UserInitials=" & sUserInitials.gs2Sql, "", wfEnumDataSources.wfDBSrcSystemFast)
-			Dim sUserDesc As String = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", " UserInitials=" & sUserInitials.gs2Sql, "", wfEnumDataSources.wfDBSrcSystemFast)
+			Dim sUserName As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", " UserInitials=" & sUserInitials.gs2Sql, "", wfEnumDataSources.wfDataSourceData)
+			Dim sUserDesc As String = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", " UserInitials=" & sUserInitials.gs2Sql, "", wfEnumDataSources.wfDataSourceData)
 
 			' Result is "initials;name;description", for example "AB;UserName;UserDesc". A
 			' user without a tsUsers row gives "AB;;". Fields are not escaped, so a ";" inside
@@ -291,7 +291,7 @@ Public Class DocPermissions
 
 	Public Shared Function gsGetDocOwnerInitials(ByVal oClientInfo As ClientInfo, ByVal lDocumentID As Integer) As String
 		Try
-			Dim sUserInitials As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", " DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDBSrcFast)
+			Dim sUserInitials As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", " DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDataSourceData)
 
 			Return sUserInitials
 
@@ -303,8 +303,8 @@ Public Class DocPermissions
 
 	Public Shared Function gsGetDocOwnerName(ByVal oClientInfo As ClientInfo, ByVal lDocumentID As Integer) As String
 		Try
-			Dim sUserInitials As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", " DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDBSrcFast)
-			Dim sUserName As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", " UserInitials=" & sUserInitials.gs2Sql, "", wfEnumDataSources.wfDBSrcSystemFast)
+			Dim sUserInitials As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", " DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDataSourceData)
+			Dim sUserName As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", " UserInitials=" & sUserInitials.gs2Sql, "", wfEnumDataSources.wfDataSourceData)
 
 			Return sUserName
 
@@ -316,8 +316,8 @@ Public Class DocPermissions
 
 	Public Shared Function gsGetDocOwnerDesc(ByVal oClientInfo As ClientInfo, ByVal lDocumentID As Integer) As String
 		Try
-			Dim sUserInitials As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", " DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDBSrcFast)
-			Dim sUserDesc As String = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", " UserInitials=" & sUserInitials.gs2Sql, "", wfEnumDataSources.wfDBSrcSystemFast)
+			Dim sUserInitials As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", " DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDataSourceData)
+			Dim sUserDesc As String = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", " UserInitials=" & sUserInitials.gs2Sql, "", wfEnumDataSources.wfDataSourceData)
 
 			Return sUserDesc
 
@@ -332,8 +332,8 @@ Public Class DocPermissions
 		' returned and nothing is changed, so False does not by itself mean the transfer
 		' failed.
 		If DocDocumentsT.gbCheckDocIsPrivate(oClientInfo, lDocID) Then
-			Dim lParentEntityID As Integer = DataMethods.glGetDBValue(oClientInfo, "EntityID", "tsEntities", "EntityName=" & DataTools.gsStr2Sql("DocumentGroupsPersonal"), 0, wfEnumDataSources.wfDBSrcSystem)
-			Dim lChildEntityID As Integer = DataMethods.glGetDBValue(oClientInfo, "EntityID", "tsEntities", "EntityName=" & DataTools.gsStr2Sql("Documents"), 0, wfEnumDataSources.wfDBSrcSystem)
+			Dim lParentEntityID As Integer = DataMethods.glGetDBValue(oClientInfo, "EntityID", "tsEntities", "EntityName=" & DataTools.gsStr2Sql("DocumentGroupsPersonal"), 0, wfEnumDataSources.wfDataSourceData)
+			Dim lChildEntityID As Integer = DataMethods.glGetDBValue(oClientInfo, "EntityID", "tsEntities", "EntityName=" & DataTools.gsStr2Sql("Documents"), 0, wfEnumDataSources.wfDataSourceData)
 
 			' Approvals of the personal folder are copied onto the document as the child item.
 			Return ItemApprovals.gbTransferItemApprovals(oClientInfo, lParentEntityID, lFolderID, lChildEntityID, lDocID)

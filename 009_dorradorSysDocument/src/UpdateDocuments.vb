@@ -20,7 +20,7 @@ Public Class UpdateDocuments
     ' Work runs only when the general property UpdateDocumentSize is 1.
     lAutoUpdate = GeneralProperties.glGetGeneralProperty(oClientInfo, "UpdateDocumentSize")
 
-    Dim tDateTimeLastCaller As Date = DataMethods.gdtGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='UpdateDocumentLastCall' AND DivisionNr=0", Date.MinValue, wfEnumDataSources.wfDocumentProfiles)
+    Dim tDateTimeLastCaller As Date = DataMethods.gdtGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='UpdateDocumentLastCall' AND DivisionNr=0", Date.MinValue, wfEnumDataSources.wfDataSourceData)
     Dim oDateDifference As TimeSpan
 
     ' A Date equal to Nothing is Date.MinValue, the value used when the property is missing. A
@@ -55,7 +55,7 @@ Public Class UpdateDocuments
       ' Takes at most 10000 documents per run, newest IDs first. The rest are handled in later
       ' runs.
       RsDocument = DataMethods.grsGetDBRecordset(oClientInfo, "TOP 10000 DocumentID", sTable, sWhereClause, sGroupBy, sOrderBy,
-                                                 wfEnumDataSources.wfDocumentProfiles)
+                                                 wfEnumDataSources.wfDataSourceData)
 
       Do While Not RsDocument.EOF
 

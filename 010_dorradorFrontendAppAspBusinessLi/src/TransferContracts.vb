@@ -101,18 +101,18 @@ Public Class TransferContracts
         ' string is converted with glCInt where a numeric partner ID is needed.
         sInternalPartnerID = DataMethods.gsGetDBValue(oClientInfo, "PartnerID", _
                                                 "tdPartners", _
-                                                "PartnerNumber=" & DataTools.gsStr2Sql(sCallerNumber), "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+                                                "PartnerNumber=" & DataTools.gsStr2Sql(sCallerNumber), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         ' The partner's own IDs arrive in fields named Internal… and are matched here against the
         ' External… columns of the link table. The result is this system's lead ID, or 0 when no
         ' link row exists.
-        lExistingLeadID = DataMethods.glGetDBValue(oClientInfo, "InternalLeadID", "tdLeadBusinessLinks", "ExternalAddressID=" & DataTools.gsStr2Sql(lInternalAddressID.ToString) & " AND ExternalLeadID=" & DataTools.gsStr2Sql(lInternalLeadID.ToString) & " AND ExternalPartnerID=" & DataTools.gsStr2Sql(sExternalPartnerID), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+        lExistingLeadID = DataMethods.glGetDBValue(oClientInfo, "InternalLeadID", "tdLeadBusinessLinks", "ExternalAddressID=" & DataTools.gsStr2Sql(lInternalAddressID.ToString) & " AND ExternalLeadID=" & DataTools.gsStr2Sql(lInternalLeadID.ToString) & " AND ExternalPartnerID=" & DataTools.gsStr2Sql(sExternalPartnerID), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         If lExistingLeadID = 0 Then
             ' This is the fallback when no link row exists: it finds the lead through the ERP IDs
             ' stored on the lead and its address for the sending partner. 0 means neither lookup
             ' found a lead.
-            lExistingLeadID = DataMethods.glGetDBValue(oClientInfo, "L.LeadID", "tdLeads L INNER JOIN tdAddresses A ON L.AddressID = A.AddressID", "A.AddressERPID=" & DataTools.gsStr2Sql(lInternalAddressID.ToString) & " AND L.LeadERPID=" & DataTools.gsStr2Sql(lInternalLeadID.ToString) & " AND SenderPartnerID=" & DataTools.gsStr2Sql(sInternalPartnerID), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            lExistingLeadID = DataMethods.glGetDBValue(oClientInfo, "L.LeadID", "tdLeads L INNER JOIN tdAddresses A ON L.AddressID = A.AddressID", "A.AddressERPID=" & DataTools.gsStr2Sql(lInternalAddressID.ToString) & " AND L.LeadERPID=" & DataTools.gsStr2Sql(lInternalLeadID.ToString) & " AND SenderPartnerID=" & DataTools.gsStr2Sql(sInternalPartnerID), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
 
         lExternalLeadID = DataTypeFunctions.glCInt(oContractNode.selectSingleNode("LeadID").text)
@@ -134,7 +134,7 @@ Public Class TransferContracts
         ' This uses the same link-row key as the lead lookup above but returns this system's
         ' address ID. 0 selects the duplicate-check branch. Any other value means the address is
         ' already linked, and only the customer is ensured.
-        lAddressID = DataMethods.glGetDBValue(oClientInfo, "InternalAddressID", "tdLeadBusinessLinks", "ExternalAddressID=" & DataTools.gsStr2Sql(lInternalAddressID.ToString) & " AND ExternalLeadID=" & DataTools.gsStr2Sql(lInternalLeadID.ToString) & " AND ExternalPartnerID=" & DataTools.gsStr2Sql(sExternalPartnerID), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+        lAddressID = DataMethods.glGetDBValue(oClientInfo, "InternalAddressID", "tdLeadBusinessLinks", "ExternalAddressID=" & DataTools.gsStr2Sql(lInternalAddressID.ToString) & " AND ExternalLeadID=" & DataTools.gsStr2Sql(lInternalLeadID.ToString) & " AND ExternalPartnerID=" & DataTools.gsStr2Sql(sExternalPartnerID), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         If lAddressID = 0 Then
 
@@ -148,7 +148,7 @@ Public Class TransferContracts
                 lAddressID = DataTypeFunctions.glCInt(arr(0))
                 ' A lead is created only when none exists for the partner's lead ID. Otherwise the
                 ' existing lead is linked through mbCheckLeadBusinessLink.
-                If Not DataMethods.gbDBExists(oClientInfo, "LeadID", "tdLeads", "LeadERPID=" & DataTools.gsStr2Sql(lInternalLeadID.ToString) & " AND SenderPartnerID=" & DataTools.gsStr2Sql(sExternalPartnerID), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+                If Not DataMethods.gbDBExists(oClientInfo, "LeadID", "tdLeads", "LeadERPID=" & DataTools.gsStr2Sql(lInternalLeadID.ToString) & " AND SenderPartnerID=" & DataTools.gsStr2Sql(sExternalPartnerID), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
                     ' The ID and the lead number from the "Leads" number range are drawn before
                     ' the insert.
                     Dim lLeadID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdLeads")
@@ -178,7 +178,7 @@ Public Class TransferContracts
 
             mbCheckContact(oClientInfo, oDoc, DataTypeFunctions.gsCStr(lAddressID))
             mbCheckCustomer(oClientInfo, oCustomerNode, lAddressID)
-            lInternalCustomerID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" & CStr(lAddressID), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            lInternalCustomerID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" & CStr(lAddressID), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Else
             ' The address is already linked here, so only a customer for it is ensured. No
             ' contacts are added in this branch.
@@ -186,7 +186,7 @@ Public Class TransferContracts
             ' This filters on the contract record's CustomerID as the ERP ID, while
             ' mbCreateCustomer uses the customer record's CustomerID. Both must carry the same
             ' value for the row to be found.
-            lInternalCustomerID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" & CStr(lAddressID) & " AND CustomerERPID=" & CStr(lCustomerID), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            lInternalCustomerID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" & CStr(lAddressID) & " AND CustomerERPID=" & CStr(lCustomerID), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
 
         Dim oPackageNode As XmlNode
@@ -203,7 +203,7 @@ Public Class TransferContracts
         lInternalCancelID = mlCheckCancelID(oClientInfo, oContractCancelNode)
         ' An existing contract for this customer and ERP contract ID suppresses a second contract
         ' row. The sales order below is created on every import regardless.
-        lInternalContractID = DataMethods.glGetDBValue(oClientInfo, "ContractID", "tdSalesOrderContracts", "CustomerID=" & lInternalCustomerID & " AND ContractERPID=" & DataTools.gsStr2Sql(CStr(lContractERPID)), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+        lInternalContractID = DataMethods.glGetDBValue(oClientInfo, "ContractID", "tdSalesOrderContracts", "CustomerID=" & lInternalCustomerID & " AND ContractERPID=" & DataTools.gsStr2Sql(CStr(lContractERPID)), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         ' This returns 0 when the order could not be built or saved. sContractNumber is then "",
         ' and the contract row is written with OrderID 0.
         lSalesOrderID = mlCreateSalesOrder(oClientInfo, lInternalCustomerID, oPackageNode, sContractNumber, bCreateContractOrders)
@@ -220,7 +220,7 @@ Public Class TransferContracts
             ' order saved above stays in place.
             If Not TableDefFunctions.gbBuildInsertExpression(oClientInfo, oContractNode.xml, oClientInfo.sAppPath & "/ie50/Transfer/contracts/tablecontracts.xml", sInsertColumnList, sInsertColumnValues, sMessage, False, -1) Then
                 sMessage = Dictionary.gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sMessage
-                oClientInfo.oErrors.bAdd(0, sMessage, "", Sys.Data.PublicEnums.wfEnumErrorTypes.fehler, 0)
+                oClientInfo.oErrors.bAdd(0, sMessage, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                 sResult = sMessage
                 Exit Function
             End If
@@ -287,7 +287,7 @@ Public Class TransferContracts
         ' mbDorraDorOnly.
         For Each oContactNode In oContactsNode.childNodes
             lExternalContactID = DataTypeFunctions.glCInt(oContactNode.selectSingleNode("RECORD/ContactID").text)
-            lInternalContactID = DataMethods.glGetDBValue(oClientInfo, "ContactID", "tdContacts", "AddressID=" & CStr(lAddressID) & " AND ContactERPID=" & DataTools.gsStr2Sql(lExternalContactID.ToString), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            lInternalContactID = DataMethods.glGetDBValue(oClientInfo, "ContactID", "tdContacts", "AddressID=" & CStr(lAddressID) & " AND ContactERPID=" & DataTools.gsStr2Sql(lExternalContactID.ToString), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         Next
 
@@ -306,7 +306,7 @@ Public Class TransferContracts
 
         ' The same setting is read in mlCreateSalesOrder, where it sets DivisionNr 2 on the order.
         ' mbDorraDorOnly sets the same division on the address.
-        Dim lDorraDorOnly As Boolean = DataMethods.gbGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='DorraDorOnly'", False, Sys.Data.PublicEnums.wfEnumDataSources.applicationbase)
+        Dim lDorraDorOnly As Boolean = DataMethods.gbGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='DorraDorOnly'", False, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         If lDorraDorOnly Then
             mbDorraDorOnly(oClientInfo, lAddressID, lInternalCustomerID, lInternalContactID, oPackageNode)
@@ -352,14 +352,14 @@ Public Class TransferContracts
 
         sIntern = ""
         DataMethods2.glDBUpdate(oClientInfo, "tdAddresses", "DivisionNr=2", "AddressID=" & lInternalAddressID)
-        sIntern = DataMethods.gsGetDBValue(oClientInfo, "MarketingAttribute", "tdAddresses", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+        sIntern = DataMethods.gsGetDBValue(oClientInfo, "MarketingAttribute", "tdAddresses", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         ' Only an empty attribute or "Abo-I" is replaced. Any other marketing attribute is kept.
         If sIntern = "" Or sIntern = "Abo-I" Then
             sIntern2 = "MarketingAttribute='Abo-A'"
             DataMethods2.glDBUpdate(oClientInfo, "tdAddresses", sIntern2, "AddressID=" & lInternalAddressID)
         End If
 
-        sIntern = DataMethods.gsGetDBValue(oClientInfo, "MemoText", "tdAddresses", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+        sIntern = DataMethods.gsGetDBValue(oClientInfo, "MemoText", "tdAddresses", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         ' The text is appended without a separator on every import, so repeated transfers add it
         ' again. The date is 30 days from now, in the current culture's long date pattern.
         sIntern = sIntern & "Kostenloser Support bis zum " & Date.Now.AddDays(30).ToLongDateString
@@ -369,31 +369,31 @@ Public Class TransferContracts
 
         ' Each default below is written only when its column is empty. The values are the strings
         ' set at the top and go in as bare SQL literals.
-        sIntern = DataMethods.gsGetDBValue(oClientInfo, "ReminderCondition", "tdCustomers", "CustomerID=" & lInternalCustomerID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+        sIntern = DataMethods.gsGetDBValue(oClientInfo, "ReminderCondition", "tdCustomers", "CustomerID=" & lInternalCustomerID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If sIntern = "" Then
             sIntern2 = "ReminderCondition=" & sFunctionalArea
             DataMethods2.glDBUpdate(oClientInfo, "tdCustomers", sIntern2, "CustomerID=" & lInternalCustomerID)
         End If
 
-        sIntern = DataMethods.gsGetDBValue(oClientInfo, "Taxation", "tdCustomers", "CustomerID=" & lInternalCustomerID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+        sIntern = DataMethods.gsGetDBValue(oClientInfo, "Taxation", "tdCustomers", "CustomerID=" & lInternalCustomerID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If sIntern = "" Then
             sIntern2 = "Taxation=" & sConditions
             DataMethods2.glDBUpdate(oClientInfo, "tdCustomers", sIntern2, "CustomerID=" & lInternalCustomerID)
         End If
 
-        sIntern = DataMethods.gsGetDBValue(oClientInfo, "GroupAccount", "tdCustomers", "CustomerID=" & lInternalCustomerID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+        sIntern = DataMethods.gsGetDBValue(oClientInfo, "GroupAccount", "tdCustomers", "CustomerID=" & lInternalCustomerID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If sIntern = "" Then
             sIntern2 = "GroupAccount=" & sTaxation
             DataMethods2.glDBUpdate(oClientInfo, "tdCustomers", sIntern2, "CustomerID=" & lInternalCustomerID)
         End If
 
-        sIntern = DataMethods.gsGetDBValue(oClientInfo, "RevenueCode", "tdCustomers", "CustomerID=" & lInternalCustomerID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+        sIntern = DataMethods.gsGetDBValue(oClientInfo, "RevenueCode", "tdCustomers", "CustomerID=" & lInternalCustomerID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If sIntern = "" Then
             sIntern2 = "RevenueCode=" & sMailing
             DataMethods2.glDBUpdate(oClientInfo, "tdCustomers", sIntern2, "CustomerID=" & lInternalCustomerID)
         End If
 
-        sIntern = DataMethods.gsGetDBValue(oClientInfo, "CostCenter", "tdCustomers", "CustomerID=" & lInternalCustomerID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+        sIntern = DataMethods.gsGetDBValue(oClientInfo, "CostCenter", "tdCustomers", "CustomerID=" & lInternalCustomerID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If sIntern = "" Then
             sIntern2 = "CostCenter=" & sControllingArea
             DataMethods2.glDBUpdate(oClientInfo, "tdCustomers", sIntern2, "CustomerID=" & lInternalCustomerID)
@@ -435,7 +435,7 @@ Public Class TransferContracts
         ' otherwise only that one contact is.
         If lInternalContactID = 0 Then
 
-            rs = DataMethods.grsGetDBRecordset(oClientInfo, "ContactID", "tdContacts", "AddressID=" & lInternalAddressID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, "ContactID", "tdContacts", "AddressID=" & lInternalAddressID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             While Not rs.EOF
                 sContact = "INSERT INTO tdMailSequenceAddressAssignments(MailSequenceAssignID, MailSequenceID, AddressID, ContactID, AssignDate) VALUES(" & _
                              CStr(lMailSequenceAssignID) & "," & CStr(lMailSequenceID) & "," & CStr(lInternalAddressID) & "," & _
@@ -515,37 +515,37 @@ Public Class TransferContracts
     ''' </summary>
     Private Function mlGetContactResult(ByVal oClientInfo As Sys.Data.ClientInfo, ByVal sResult As String) As Integer
         Dim lID As Integer
-        If Not DataMethods.gbDBExists(oClientInfo, "ResultDesc", "tdSalesContactResults", "ResultDesc=" & DataTools.gsStr2Sql(sResult), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+        If Not DataMethods.gbDBExists(oClientInfo, "ResultDesc", "tdSalesContactResults", "ResultDesc=" & DataTools.gsStr2Sql(sResult), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
             lID = RecordID.glGetNextRecordID(oClientInfo, "tdSalesContactResults")
             Dim sSQL As String = "INSERT tdSalesContactResults(ResultID, ResultDesc) VALUES(" & lID & "," & DataTools.gsStr2Sql(sResult) & ")"
             DataMethods2.glDBExecute(oClientInfo, sSQL)
         Else
-            lID = DataMethods.glGetDBValue(oClientInfo, "ResultID", "tdSalesContactResults", "ResultDesc=" & DataTools.gsStr2Sql(sResult), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            lID = DataMethods.glGetDBValue(oClientInfo, "ResultID", "tdSalesContactResults", "ResultDesc=" & DataTools.gsStr2Sql(sResult), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
         Return lID
     End Function
 
     Private Function mlGetContactType(ByVal oClientInfo As Sys.Data.ClientInfo, ByVal sType As String) As Integer
         Dim lID As Integer
-        If Not DataMethods.gbDBExists(oClientInfo, "TypeDesc", "tdSalesContactTypes", "TypeDesc=" & DataTools.gsStr2Sql(sType), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+        If Not DataMethods.gbDBExists(oClientInfo, "TypeDesc", "tdSalesContactTypes", "TypeDesc=" & DataTools.gsStr2Sql(sType), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
             lID = RecordID.glGetNextRecordID(oClientInfo, "tdSalesContactTypes")
             Dim sSQL As String = "INSERT tdSalesContactTypes(TypeID, TypeDesc, CRMEventInvitation, CRMEventRegistration, CRMEventConfirmation, IsVisit) VALUES(" & _
                                                                lID & "," & DataTools.gsStr2Sql(sType) & ",0,0,0,0)"
             DataMethods2.glDBExecute(oClientInfo, sSQL)
         Else
-            lID = DataMethods.glGetDBValue(oClientInfo, "TypeID", "tdSalesContactTypes", "TypeDesc=" & DataTools.gsStr2Sql(sType), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            lID = DataMethods.glGetDBValue(oClientInfo, "TypeID", "tdSalesContactTypes", "TypeDesc=" & DataTools.gsStr2Sql(sType), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
         Return lID
     End Function
 
     Private Function mlGetContactTopic(ByVal oClientInfo As Sys.Data.ClientInfo, ByVal sTopic As String) As Integer
         Dim lID As Integer
-        If Not DataMethods.gbDBExists(oClientInfo, "TopicDesc", "tdSalesContactTopics", "TopicDesc=" & DataTools.gsStr2Sql(sTopic), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+        If Not DataMethods.gbDBExists(oClientInfo, "TopicDesc", "tdSalesContactTopics", "TopicDesc=" & DataTools.gsStr2Sql(sTopic), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
             lID = RecordID.glGetNextRecordID(oClientInfo, "tdSalesContactTopics")
             Dim sSQL As String = "INSERT tdSalesContactTopics(TopicID, TopicDesc) VALUES(" & lID & "," & DataTools.gsStr2Sql(sTopic) & ")"
             DataMethods2.glDBExecute(oClientInfo, sSQL)
         Else
-            lID = DataMethods.glGetDBValue(oClientInfo, "TopicID", "tdSalesContactTopics", "TopicDesc=" & DataTools.gsStr2Sql(sTopic), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            lID = DataMethods.glGetDBValue(oClientInfo, "TopicID", "tdSalesContactTopics", "TopicDesc=" & DataTools.gsStr2Sql(sTopic), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
         Return lID
     End Function
@@ -611,27 +611,27 @@ Public Class TransferContracts
                 ' A contact counts as present when the same first and last name already exist at
                 ' this address. Without a first name, this check is skipped.
                 If sFirstname <> "" Then
-                    lContactCount = DataMethods.glGetDBCount(oClientInfo, "tdContacts", "AddressID=" & lInternalAddressID & " AND FirstName=" & DataTools.gsStr2Sql(sFirstname) & " AND LastName=" & DataTools.gsStr2Sql(sLastname), "*", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+                    lContactCount = DataMethods.glGetDBCount(oClientInfo, "tdContacts", "AddressID=" & lInternalAddressID & " AND FirstName=" & DataTools.gsStr2Sql(sFirstname) & " AND LastName=" & DataTools.gsStr2Sql(sLastname), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                 Else
                     lContactCount = 0
                 End If
 
                 ' This ERP ID lookup is not limited to the address, so a contact with this ID on
                 ' any address prevents the insert.
-                lInternalContactID = DataMethods.gsGetDBValue(oClientInfo, "ContactID", "tdContacts", "ContactERPID=" & DataTools.gsStr2Sql(lExternalContactID), "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+                lInternalContactID = DataMethods.gsGetDBValue(oClientInfo, "ContactID", "tdContacts", "ContactERPID=" & DataTools.gsStr2Sql(lExternalContactID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                 If lContactCount = 0 Then
                     If lInternalContactID = "" Then
                         lIntern = RecordID.glGetNextRecordID(oClientInfo, "tdContacts")
                         ' Example: address number 10023 with two contacts already stored gives
                         ' contact number "10023.3".
-                        lCount = DataMethods.glGetDBCount(oClientInfo, "tdContacts", "AddressID=" & lInternalAddressID, "ContactID", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) + 1
-                        sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "AddressNumber", "tdAddresses", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+                        lCount = DataMethods.glGetDBCount(oClientInfo, "tdContacts", "AddressID=" & lInternalAddressID, "ContactID", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) + 1
+                        sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "AddressNumber", "tdAddresses", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                         sContactNumber = sCustomerNumber & "." & lCount
 
                         If Not TableDefFunctions.gbBuildInsertExpression(oClientInfo, oContactNodeChild.xml, oClientInfo.sAppPath & "/ie50/crm/Partner/leads/leadmain/TemplateContacts.xml", sInsertColumnList, sInsertColumnValues, sOut, False, -1) Then
                             sOut = Dictionary.gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sOut
-                            oClientInfo.oErrors.bAdd(0, sOut, "", Sys.Data.PublicEnums.wfEnumErrorTypes.fehler, 0)
+                            oClientInfo.oErrors.bAdd(0, sOut, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                             ' Leaving here also skips all remaining contacts.
                             Exit Function
                         End If
@@ -639,7 +639,7 @@ Public Class TransferContracts
 
                             ' At most one main contact per address: once one is stored with -1,
                             ' later contacts are inserted with 0.
-                            lMainContactCount = DataMethods.glGetDBCount(oClientInfo, "tdContacts", "AddressID=" & lInternalAddressID & " AND MainContact=-1", "*", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+                            lMainContactCount = DataMethods.glGetDBCount(oClientInfo, "tdContacts", "AddressID=" & lInternalAddressID & " AND MainContact=-1", "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                             If lMainContactCount <> 0 Then
                                 lMainContact = 0
                             End If
@@ -653,7 +653,7 @@ Public Class TransferContracts
 
                         ' Appends "AP:" and the matchcode to the transfer protocol of the lead on
                         ' this address.
-                        Dim sProt As String = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+                        Dim sProt As String = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                         Dim sProtAdd As String = Dictionary.gsTranslate(oClientInfo, "AP:") & sMatchcode & " ->"
                         sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sProt & sProtAdd)
                         DataMethods2.glDBUpdate(oClientInfo, "tdLeads", sSQL, "AddressID=" & lInternalAddressID)
@@ -696,13 +696,13 @@ Public Class TransferContracts
         ' Preislisten ID setzen
         Dim sPriceListDesc As String
         sPriceListDesc = DataTypeFunctions.gsCStr(oNodeCustomer.selectSingleNode("PriceListDesc").text)
-        If Not DataMethods.gbDBExists(oClientInfo, "PriceListDesc", "tdPriceLists", "PriceListDesc=" & DataTools.gsStr2Sql(sPriceListDesc), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+        If Not DataMethods.gbDBExists(oClientInfo, "PriceListDesc", "tdPriceLists", "PriceListDesc=" & DataTools.gsStr2Sql(sPriceListDesc), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
             Dim lPLID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdPriceLists")
             Dim sSQL = "INSERT tdPriceLists(PriceListID, PriceListDesc,CurrUnit) VALUES(" & CStr(lPLID) & "," & DataTools.gsStr2Sql(sPriceListDesc) & ",'EUR')"
             DataMethods2.glDBExecute(oClientInfo, sSQL)
             mlCheckPriceListID = lPLID
         Else
-            mlCheckPriceListID = DataMethods.glGetDBValue(oClientInfo, "PriceListID", "tdPriceLists", "PriceListDesc=" & DataTools.gsStr2Sql(sPriceListDesc), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            mlCheckPriceListID = DataMethods.glGetDBValue(oClientInfo, "PriceListID", "tdPriceLists", "PriceListDesc=" & DataTools.gsStr2Sql(sPriceListDesc), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
 
     End Function
@@ -716,13 +716,13 @@ Public Class TransferContracts
         ' Zahlungsbedingungs ID setzen
         Dim sConditionDesc As String
         sConditionDesc = DataTypeFunctions.gsCStr(oNodeCustomer.selectSingleNode("ConditionDesc").text)
-        If Not DataMethods.gbDBExists(oClientInfo, "ConditionID", "tdPaymentConditions", "ConditionDesc=" & DataTools.gsStr2Sql(sConditionDesc), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+        If Not DataMethods.gbDBExists(oClientInfo, "ConditionID", "tdPaymentConditions", "ConditionDesc=" & DataTools.gsStr2Sql(sConditionDesc), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
             Dim lCID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdPaymentConditions")
             Dim sSQL = "INSERT tdPaymentConditions(ConditionID, ConditionDesc,CollectionType) VALUES(" & CStr(lCID) & "," & DataTools.gsStr2Sql(sConditionDesc) & ",'BEZ')"
             DataMethods2.glDBExecute(oClientInfo, sSQL)
             mlCheckPaymentConditionID = lCID
         Else
-            mlCheckPaymentConditionID = DataMethods.glGetDBValue(oClientInfo, "ConditionID", "tdPaymentConditions", "ConditionDesc=" & DataTools.gsStr2Sql(sConditionDesc), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            mlCheckPaymentConditionID = DataMethods.glGetDBValue(oClientInfo, "ConditionID", "tdPaymentConditions", "ConditionDesc=" & DataTools.gsStr2Sql(sConditionDesc), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
 
         Exit Function
@@ -741,7 +741,7 @@ Public Class TransferContracts
             Exit Function
         End If
 
-        If Not DataMethods.gbDBExists(oClientInfo, "ContractTypeName", "tdSalesOrderContractTypes", "ContractTypeName=" & DataTools.gsStr2Sql(sContractTypeName), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+        If Not DataMethods.gbDBExists(oClientInfo, "ContractTypeName", "tdSalesOrderContractTypes", "ContractTypeName=" & DataTools.gsStr2Sql(sContractTypeName), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
             sSQL = "INSERT tdSalesorderContractTypes(ContractTypeName,ContractTypeDesc) VALUES($1$,$1$)"
             sSQL = StringFunctions.Replace(sSQL, "$1$", DataTools.gsStr2Sql(sContractTypeName), True)
             DataMethods2.glDBExecute(oClientInfo, sSQL)
@@ -770,7 +770,7 @@ Public Class TransferContracts
             Exit Function
         End If
 
-        If Not DataMethods.gbDBExists(oClientInfo, "CancelID", "tdSalesOrderContractCancel", "CancelDesc=" & DataTools.gsStr2Sql(sCancel), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+        If Not DataMethods.gbDBExists(oClientInfo, "CancelID", "tdSalesOrderContractCancel", "CancelDesc=" & DataTools.gsStr2Sql(sCancel), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
             sSQL = "INSERT INTO tdSalesOrderContractCancel(CancelID,CancelDesc,CancelType,CancelIntervalls,CancelRangeType) VALUES($1,$2,$3,$4,$5)"
             lID = RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderContractCancel")
             sSQL = StringFunctions.Replace(sSQL, "$1", DataTypeFunctions.gsCStr(lID), True)
@@ -781,7 +781,7 @@ Public Class TransferContracts
             DataMethods2.glDBExecute(oClientInfo, sSQL)
             mlCheckCancelID = lID
         Else
-            mlCheckCancelID = DataMethods.glGetDBValue(oClientInfo, "CancelID", "tdSalesOrderContractCancel", "CancelDesc=" & DataTools.gsStr2Sql(sCancel), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            mlCheckCancelID = DataMethods.glGetDBValue(oClientInfo, "CancelID", "tdSalesOrderContractCancel", "CancelDesc=" & DataTools.gsStr2Sql(sCancel), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
 
     End Function
@@ -820,7 +820,7 @@ Public Class TransferContracts
         lUserCount5 = DataTypeFunctions.glCInt(oNodePackage.selectSingleNode("UserCount5").text)
         lUserCount10 = DataTypeFunctions.glCInt(oNodePackage.selectSingleNode("UserCount10").text)
 
-        bDorraDorOnly = DataMethods.gbGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='DorraDorOnly'", False, Sys.Data.PublicEnums.wfEnumDataSources.applicationbase)
+        bDorraDorOnly = DataMethods.gbGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='DorraDorOnly'", False, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         If Not oSO.gbNew(oClientInfo) Then
             sMsg = "Fehler bei Beleginitialisierung"
@@ -843,7 +843,7 @@ Public Class TransferContracts
         End If
 
         ' The payment conditions stored on the customer row are used.
-        lPaymentConditions = DataMethods.glGetDBValue(oClientInfo, "PaymentConditions", "tdCustomers", "CustomerID= " & lCustomerID, 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+        lPaymentConditions = DataMethods.glGetDBValue(oClientInfo, "PaymentConditions", "tdCustomers", "CustomerID= " & lCustomerID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If Not SalesOrderMethods.gbSetPayment(oClientInfo, oSO, lPaymentConditions) Then
             sMsg = "Fehler beim Setzen der Zahlungskondition des Beleges"
             oClientInfo.LogSysEvent(sMsg)
@@ -862,7 +862,7 @@ Public Class TransferContracts
 
             ' The product is looked up by package and tier. With no match, lProductID is 0.
             sWhere = "PackageID=" & lPackageID & " AND UserCount=1"
-            lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdHostingProducts", sWhere, 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdHostingProducts", sWhere, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             ' This leaves sPos at the number of the last non-deleted position. For PosType 7, ".0"
             ' is appended before the next number is derived. An empty order leaves sPos "".
@@ -906,7 +906,7 @@ Public Class TransferContracts
             End If
 
             sWhere = "PackageID=" & lPackageID & " AND UserCount=3"
-            lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdHostingProducts", sWhere, 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdHostingProducts", sWhere, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             For Each oOP In oSO.Positions
                 If oOP.oMember.lProp("PosDeleted", 0) = 0 Then
@@ -939,7 +939,7 @@ Public Class TransferContracts
             bCreateContractOrders = True
 
             sWhere = "PackageID=" & lPackageID & " AND UserCount=5"
-            lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdHostingProducts", sWhere, 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdHostingProducts", sWhere, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             For Each oOP In oSO.Positions
                 If oOP.oMember.lProp("PosDeleted", 0) = 0 Then
@@ -973,7 +973,7 @@ Public Class TransferContracts
             bCreateContractOrders = True
 
             sWhere = "PackageID=" & lPackageID & " AND UserCount=10"
-            lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdHostingProducts", sWhere, 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdHostingProducts", sWhere, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             For Each oOP In oSO.Positions
                 If oOP.oMember.lProp("PosDeleted", 0) = 0 Then
@@ -1070,10 +1070,10 @@ Public Class TransferContracts
         lPriceListID = mlCheckPriceListID(oClientInfo, oNodeCustomer)
         lPaymentConditionID = mlCheckPaymentConditionID(oClientInfo, oNodeCustomer)
 
-        If DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" & CStr(lInternalAddressID), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
-            lCustomerID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" & CStr(lInternalAddressID), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+        If DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" & CStr(lInternalAddressID), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
+            lCustomerID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" & CStr(lInternalAddressID), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
-            sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerERPID", "tdCustomers", "CustomerID=" & CStr(lCustomerID), "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerERPID", "tdCustomers", "CustomerID=" & CStr(lCustomerID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             If sCustomerNumber = "" Then
                 sIntern2 = "CustomerERPID=" & CStr(lExternalCustomerID)
                 DataMethods2.glDBUpdate(oClientInfo, "tdCustomers", sIntern2, "CustomerID=" & CStr(lCustomerID))
@@ -1081,7 +1081,7 @@ Public Class TransferContracts
         Else
             If Not TableDefFunctions.gbBuildInsertExpression(oClientInfo, oNodeCustomer.xml, oClientInfo.sAppPath & "/ie50/Transfer/Customers/tableCustomers.xml", sInsertColumnList, sInsertColumnValues, sMessage, False, -1) Then
                 sMessage = Dictionary.gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sMessage
-                oClientInfo.oErrors.bAdd(0, sMessage, "", Sys.Data.PublicEnums.wfEnumErrorTypes.fehler, 0)
+                oClientInfo.oErrors.bAdd(0, sMessage, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
             Else
                 If sInsertColumnList <> "" Then
                     If StringFunctions.InStr(1, sInsertColumnList, "CreationDate", True) = 0 Then
@@ -1148,11 +1148,11 @@ Public Class TransferContracts
         lPriceListID = mlCheckPriceListID(oClientInfo, oNodeCustomer)
         lPaymentConditionID = mlCheckPaymentConditionID(oClientInfo, oNodeCustomer)
 
-        If DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" & CStr(lInternalAddressID) & " AND CustomerERPID=" & CStr(lExternalCustomerID), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+        If DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" & CStr(lInternalAddressID) & " AND CustomerERPID=" & CStr(lExternalCustomerID), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
         Else
             If Not TableDefFunctions.gbBuildInsertExpression(oClientInfo, oNodeCustomer.xml, oClientInfo.sAppPath & "/ie50/Transfer/Customers/tableCustomers.xml", sInsertColumnList, sInsertColumnValues, sMessage, False, -1) Then
                 sMessage = Dictionary.gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sMessage
-                oClientInfo.oErrors.bAdd(0, sMessage, "", Sys.Data.PublicEnums.wfEnumErrorTypes.fehler, 0)
+                oClientInfo.oErrors.bAdd(0, sMessage, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
             Else
                 If sInsertColumnList <> "" Then
                     If StringFunctions.InStr(1, sInsertColumnList, "CreationDate", True) = 0 Then
@@ -1198,7 +1198,7 @@ Public Class TransferContracts
             mbCheckCustomerGroup = True
             Exit Function
         End If
-        If Not DataMethods.gbDBExists(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupName=" & DataTools.gsStr2Sql(sCustomerGroupName), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+        If Not DataMethods.gbDBExists(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupName=" & DataTools.gsStr2Sql(sCustomerGroupName), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
             sSQL = "INSERT tdCustomerGroups(CustomerGroupName,CustomerGroupDesc) VALUES($1$,$1$)"
             sSQL = StringFunctions.Replace(sSQL, "$1$", DataTools.gsStr2Sql(sCustomerGroupName), True)
             DataMethods2.glDBExecute(oClientInfo, sSQL)
@@ -1215,7 +1215,7 @@ Public Class TransferContracts
     ''' </summary>
     Private Function msDoubleCheck(ByVal oClientInfo As ClientInfo, ByVal oNodeAddress As XmlNode, ByRef sIDs As String) As String
         Dim lEntityID As Integer = 1000
-        If Not DataMethods.gbDBExists(oClientInfo, "EntityID", "tsDoubleCheckFields", "EntityID=" & lEntityID, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+        If Not DataMethods.gbDBExists(oClientInfo, "EntityID", "tsDoubleCheckFields", "EntityID=" & lEntityID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
 
             msDoubleCheck = "OK"
             Exit Function
@@ -1265,8 +1265,8 @@ Public Class TransferContracts
         Dim sIntern As String
         Dim sSQL As String
         If sContactProfessionsName <> "" Then
-            If Not DataMethods.gbDBExists(oClientInfo, "ContactProfessionName", " tdContactProfessions", "ContactProfessionName=" & DataTools.gsStr2Sql(sContactProfessions), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
-                sIntern = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            If Not DataMethods.gbDBExists(oClientInfo, "ContactProfessionName", " tdContactProfessions", "ContactProfessionName=" & DataTools.gsStr2Sql(sContactProfessions), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
+                sIntern = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                 sProtNew = Dictionary.gsTranslate(oClientInfo, "Akademischer Grad:") & sContactProfessionsName & " , " & sContactProfessionsDesc & "| "
                 If sIntern <> "" Then
                     sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sIntern & sProtNew)
@@ -1298,9 +1298,9 @@ Public Class TransferContracts
         Dim sIntern As String
         Dim sSQL As String
         If sContactDepartmentName <> "" Then
-            If Not DataMethods.gbDBExists(oClientInfo, "ContactDepartmentName", "tdContactDepartments", "ContactDepartmentName=" & DataTools.gsStr2Sql(sContactDepartment), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+            If Not DataMethods.gbDBExists(oClientInfo, "ContactDepartmentName", "tdContactDepartments", "ContactDepartmentName=" & DataTools.gsStr2Sql(sContactDepartment), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
 
-                sIntern = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+                sIntern = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                 sProtNew = Dictionary.gsTranslate(oClientInfo, "Abteilung:") & sContactDepartmentName & " , " & sContactDepartmentDesc & "| "
                 If sIntern <> "" Then
                     sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sIntern & sProtNew)
@@ -1332,9 +1332,9 @@ Public Class TransferContracts
         Dim sIntern As String
         Dim sSQL As String
         If sContactPositionName <> "" Then
-            If Not DataMethods.gbDBExists(oClientInfo, "ContactPositionName", "tdContactPositions", "ContactPositionName=" & DataTools.gsStr2Sql(sContactPosition), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+            If Not DataMethods.gbDBExists(oClientInfo, "ContactPositionName", "tdContactPositions", "ContactPositionName=" & DataTools.gsStr2Sql(sContactPosition), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
 
-                sIntern = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+                sIntern = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                 sProtNew = Dictionary.gsTranslate(oClientInfo, "Position:") & sContactPositionName & " , " & sContactPositionDesc & "| "
                 If sIntern <> "" Then
                     sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sIntern & sProtNew)
@@ -1367,9 +1367,9 @@ Public Class TransferContracts
         Dim sSQL As String
 
         If sContactTitleName <> "" Then
-            If Not DataMethods.gbDBExists(oClientInfo, "ContactTitleName", "tdContactTitles", "ContactTitleName=" & DataTools.gsStr2Sql(sContactTitle), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+            If Not DataMethods.gbDBExists(oClientInfo, "ContactTitleName", "tdContactTitles", "ContactTitleName=" & DataTools.gsStr2Sql(sContactTitle), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
 
-                sIntern = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+                sIntern = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                 sProtNew = Dictionary.gsTranslate(oClientInfo, "Titel:") & sContactTitleName & " , " & sContactTitleDesc & "| "
                 If sIntern <> "" Then
                     sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sIntern & sProtNew)
@@ -1403,8 +1403,8 @@ Public Class TransferContracts
         ' and the stored value use that ID.
         sContactAddrTitle = oNodeContactAddrTitle.selectSingleNode("TitleID").text
         If sContactAddrTitle <> "" Then
-            If Not DataMethods.gbDBExists(oClientInfo, "TitleID", "tdAddressTitles", "TitleID=" & DataTools.gsStr2Sql(sContactAddrTitle), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
-                sIntern = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+            If Not DataMethods.gbDBExists(oClientInfo, "TitleID", "tdAddressTitles", "TitleID=" & DataTools.gsStr2Sql(sContactAddrTitle), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
+                sIntern = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                 sProtNew = Dictionary.gsTranslate(oClientInfo, "Anrede:") & sContactAddrTitle & "| "
                 If sIntern <> "" Then
                     sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sIntern & sProtNew)
@@ -1432,9 +1432,9 @@ Public Class TransferContracts
         Dim sIntern As String
         Dim sSQL As String
         If sContactGroupName <> "" Then
-            If Not DataMethods.gbDBExists(oClientInfo, "ContactGroupName", "tdContactGroups", "ContactGroupName=" & DataTools.gsStr2Sql(sContactGroup), Sys.Data.PublicEnums.wfEnumDataSources.undefiniert) Then
+            If Not DataMethods.gbDBExists(oClientInfo, "ContactGroupName", "tdContactGroups", "ContactGroupName=" & DataTools.gsStr2Sql(sContactGroup), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
 
-                sIntern = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+                sIntern = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                 sProtNew = Dictionary.gsTranslate(oClientInfo, "Kontaktgruppe:") & sContactGroupName & " , " & sContactGroupDesc & "| "
                 If sIntern <> "" Then
                     sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sIntern & sProtNew)
@@ -1519,7 +1519,7 @@ Public Class TransferContracts
     ''' errors are swallowed.
     ''' </summary>
     Private Function mbCheckLeadBusinessLink(ByVal oClientInfo As Sys.Data.ClientInfo, ByVal lInternalAddressID As Integer, ByVal lExternalAddressID As Integer, ByVal lInternalLeadID As Integer, ByVal lExternalLeadID As Integer, ByVal lInternalPartnerID As Integer, ByVal sExternalPartnerID As String) As Boolean
-        Dim lIDCheck As Integer = DataMethods.glGetDBValue(oClientInfo, "InternalAddressID", "tdLeadBusinessLinks", "ExternalAddressID=" & DataTools.gsStr2Sql(lExternalAddressID.ToString) & " AND ExternalLeadID=" & DataTools.gsStr2Sql(lExternalLeadID.ToString) & " AND ExternalPartnerID=" & DataTools.gsStr2Sql(sExternalPartnerID), 0, Sys.Data.PublicEnums.wfEnumDataSources.undefiniert)
+        Dim lIDCheck As Integer = DataMethods.glGetDBValue(oClientInfo, "InternalAddressID", "tdLeadBusinessLinks", "ExternalAddressID=" & DataTools.gsStr2Sql(lExternalAddressID.ToString) & " AND ExternalLeadID=" & DataTools.gsStr2Sql(lExternalLeadID.ToString) & " AND ExternalPartnerID=" & DataTools.gsStr2Sql(sExternalPartnerID), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If lIDCheck = 0 Then
             Dim sSQL As String
             sSQL = "INSERT INTO tdLeadBusinessLinks(InternalAddressID,ExternalAddressID,InternalLeadID,ExternalLeadID,InternalPartnerID,ExternalPartnerID) VALUES(" & DataTools.gsStr2Sql(lInternalAddressID.ToString) & "," & DataTools.gsStr2Sql(lExternalAddressID.ToString) & "," & DataTools.gsStr2Sql(lInternalLeadID.ToString) & "," & DataTools.gsStr2Sql(lExternalLeadID.ToString) & "," & DataTools.gsStr2Sql(lInternalPartnerID.ToString) & "," & DataTools.gsStr2Sql(sExternalPartnerID) & ")"

@@ -218,13 +218,13 @@ Public Class CMSSiteType
 
         sCondition = "DataViewName = " & DataTools.gsStr2Sql(sDataViewTable) & " AND " & sCondition
 
-        rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsDataViewFields", sCondition, , , PublicEnums.wfEnumDataSources.Database)
+        rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsDataViewFields", sCondition, , , PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         ' If there are no matching fields, the method returns early with False and creates no
         ' action group.
         If rs.EOF Then Exit Function
 
-        sDesc = DataMethods.gsGetDBValue(oClientInfo, "DataViewDesc", "tsDataViewTables", "DataViewName=" & DataTools.gsStr2Sql(sDataViewTable), , PublicEnums.wfEnumDataSources.Database)
+        sDesc = DataMethods.gsGetDBValue(oClientInfo, "DataViewDesc", "tsDataViewTables", "DataViewName=" & DataTools.gsStr2Sql(sDataViewTable), , PublicEnums.wfEnumDataSources.wfDataSourceData)
         lGroupID = DesignAction.lGetGroupID(oClientInfo, sDesc, True)
 
         ' A field from the Detail category yields a token such as $DataViewLink_Orders_Qty$. Every
@@ -276,7 +276,7 @@ Public Class CMSSiteType
 
         rsDataViews = DataMethods.grsGetDBRecordset(oClientInfo, "DataViewName", "tsUserDataViewTables", "UserDataViewID=" & lDataView)
         Do While rsDataViews.EOF = False
-            sDesc = DataMethods.gsGetDBValue(oClientInfo, "DataViewDesc", "tsDataViewTables", "DataViewName=" & DataTools.gsStr2Sql(rsDataViews("DataViewName").sValue), , PublicEnums.wfEnumDataSources.Database)
+            sDesc = DataMethods.gsGetDBValue(oClientInfo, "DataViewDesc", "tsDataViewTables", "DataViewName=" & DataTools.gsStr2Sql(rsDataViews("DataViewName").sValue), , PublicEnums.wfEnumDataSources.wfDataSourceData)
             lGroupID = DesignAction.lGetGroupID(oClientInfo, sDesc, True)
             oCol = DataViewTools.gcolGetDataViewFields(oClientInfo, rsDataViews("DataViewName").sValue, "*")
 
@@ -331,7 +331,7 @@ Public Class CMSSiteType
         DesignAction.bAddGroup(oClientInfo, "InfoView", 999)
 
         rs = DataMethods.grsGetDBRecordset(oClientInfo, "iv.InfoViewDesc,iv.InfoViewName,iv.Edition,ivg.InfoViewGroupDesc,ivg.Edition As GroupEdition", _
-            "tsInfoViews iv LEFT JOIN tsInfoViewGroups ivg ON iv.InfoViewGroup=ivg.InfoViewGroupName", , , , PublicEnums.wfEnumDataSources.Database)
+            "tsInfoViews iv LEFT JOIN tsInfoViewGroups ivg ON iv.InfoViewGroup=ivg.InfoViewGroupName", , , , PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While rs.EOF = False
             'Edition prüfen
             If Editions.gbCheckUserEditions(oClientInfo, rs(4).sValue) = True Then
@@ -402,7 +402,7 @@ Public Class CMSSiteType
         Dim rs As Recordset
 
         rs = DataMethods.grsGetDBRecordset(oClientInfo, "InfoViewGroupDesc", "tsInfoViewGroups", String.Empty, _
-                String.Empty, String.Empty, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database)
+                String.Empty, String.Empty, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         Do While rs.EOF = False
             ' The loop stops at the first group whose deletion reports False.

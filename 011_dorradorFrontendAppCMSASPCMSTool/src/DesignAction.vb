@@ -32,14 +32,14 @@ Friend Class DesignAction
 
 			' An identical action already present counts as success, so repeated calls add no
 			' duplicate row.
-			If gbDBExists(oClientInfo, "ActionID", "tdPrintFormsActions", sFilter, wfEnumDataSources.wfUseDB) Then
+			If gbDBExists(oClientInfo, "ActionID", "tdPrintFormsActions", sFilter, wfEnumDataSources.wfDataSourceData) Then
 				Return True
 			End If
 
 
 			' The next ID is the highest ActionID among DesignType 1 rows, plus one. With no rows
 			' the default 0 gives 1.
-			lNewActionID = glGetDBValue(oClientInfo, "max(ActionID)", "tdPrintFormsActions", "DesignType=" & 1, 0, wfEnumDataSources.wfUseDB)
+			lNewActionID = glGetDBValue(oClientInfo, "max(ActionID)", "tdPrintFormsActions", "DesignType=" & 1, 0, wfEnumDataSources.wfDataSourceData)
 			lNewActionID += 1
 
 			Dim sSql As String
@@ -135,7 +135,7 @@ Friend Class DesignAction
         Try
 
             Dim sAllvGroups As String = String.Empty
-            Dim rs As Recordset = grsGetDBRecordset(oClientInfo, "InfoViewGroupDesc", "tsInfoViewGroups", String.Empty, String.Empty, String.Empty, wfEnumDataSources.wfUseData)
+            Dim rs As Recordset = grsGetDBRecordset(oClientInfo, "InfoViewGroupDesc", "tsInfoViewGroups", String.Empty, String.Empty, String.Empty, wfEnumDataSources.wfDataSourceData)
             While Not rs.EOF
                 sAllvGroups &= gsStr2Sql(rs(0).sValue) & ","
                 rs.MoveNext()
@@ -199,12 +199,12 @@ Friend Class DesignAction
 	''' </summary>
 	Public Shared Function lGetGroupID(ByVal oClientInfo As ClientInfo, ByVal sGroupName As String, ByVal bWithCreate As Boolean) As Integer
 
-		lGetGroupID = glGetDBValue(oClientInfo, "GroupID", "tdPrintFormsActionGroups", "DesignType=" & 1 & " AND GroupDesc=" & gsStr2Sql(sGroupName), 0, wfEnumDataSources.wfUseDB)
+		lGetGroupID = glGetDBValue(oClientInfo, "GroupID", "tdPrintFormsActionGroups", "DesignType=" & 1 & " AND GroupDesc=" & gsStr2Sql(sGroupName), 0, wfEnumDataSources.wfDataSourceData)
 
 		If lGetGroupID = 0 And bWithCreate Then
 			' New group IDs never go below 1000. For example, a max of 1003 gives 1004, while a
 			' max of 12, or an empty table, gives 1000.
-			lGetGroupID = glGetDBValue(oClientInfo, "isnull(max(GroupID),0) + 1  as NextGroup", "tdPrintFormsActionGroups", "DesignType=" & 1, 1000, wfEnumDataSources.wfUseDB)
+			lGetGroupID = glGetDBValue(oClientInfo, "isnull(max(GroupID),0) + 1  as NextGroup", "tdPrintFormsActionGroups", "DesignType=" & 1, 1000, wfEnumDataSources.wfDataSourceData)
 			If lGetGroupID < 1000 Then
 				lGetGroupID = 1000
 			End If
@@ -217,7 +217,7 @@ Friend Class DesignAction
 
 		' The check is on GroupID alone, across all design types. An existing ID keeps its
 		' description, and the method still returns True.
-		If Not gbDBExists(oClientInfo, "GroupID", "tdPrintFormsActionGroups", "GroupID=" & lGroupID, wfEnumDataSources.wfUseDB) Then
+		If Not gbDBExists(oClientInfo, "GroupID", "tdPrintFormsActionGroups", "GroupID=" & lGroupID, wfEnumDataSources.wfDataSourceData) Then
 			Dim sSql As String
 
 			sSql = "INSERT tdPrintFormsActionGroups(GroupID,GroupDesc,DesignType)VALUES($01,$02,1)"

@@ -37,7 +37,7 @@ Friend Class DesignMember
 
 		Try
 			' A layout with no designer yields 0, and the deletes then run with MemberID=0.
-			Dim lMemberID As Integer = glGetDBValue(oClientInfo, "DesignerID", "tdCMSLayouts", "LayoutID=" & lLayoutID, 0, wfEnumDataSources.wfUseDB)
+			Dim lMemberID As Integer = glGetDBValue(oClientInfo, "DesignerID", "tdCMSLayouts", "LayoutID=" & lLayoutID, 0, wfEnumDataSources.wfDataSourceData)
 
             ' Content rows go before the member row they belong to. The layout's DesignerID is
             ' left unchanged.
@@ -55,7 +55,7 @@ Friend Class DesignMember
 	Public Shared Function bUpdate(ByVal oClientInfo As ClientInfo, ByVal lLayoutID As Integer, ByVal sDesc As String, ByVal lSiteTypeID As Integer) As Boolean
 
 		Try
-            Dim lMemberID As Integer = glGetDBValue(oClientInfo, "DesignerID", "tdCMSLayouts", "LayoutID=" & lLayoutID, 0, wfEnumDataSources.wfUseDB)
+            Dim lMemberID As Integer = glGetDBValue(oClientInfo, "DesignerID", "tdCMSLayouts", "LayoutID=" & lLayoutID, 0, wfEnumDataSources.wfDataSourceData)
             glDBUpdate(oClientInfo, "tdPrintFormMembers", "MemberDesc=" & gsStr2Sql(sDesc) & " , MemberTypeID=" & 1000 + lSiteTypeID, "MemberID=" & lMemberID)
 
             Return True

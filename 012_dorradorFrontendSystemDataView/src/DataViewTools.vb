@@ -15,7 +15,7 @@ Public Class DataViewTools
     Dim sOrderField As String = ""
     Dim sSQL As String
     Try
-      sOrderField = DataMethods.gsGetDBValue(oClientInfo, "OrderField", "tsUserDataViews", "UserDataViewID=" & lUserDataViewID, "", Data.PublicEnums.wfEnumDataSources.wfMainData)
+      sOrderField = DataMethods.gsGetDBValue(oClientInfo, "OrderField", "tsUserDataViews", "UserDataViewID=" & lUserDataViewID, "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       lPos = StringFunctions.InStr(1, sSelectedField, "_", True)
       If lPos > 0 Then
         If StringFunctions.InStr(1, sSelectedField, "UserAttributes", True) > 0 Then
@@ -24,7 +24,7 @@ Public Class DataViewTools
           sDataView = StringFunctions.Replace(StringFunctions.Mid(sSelectedField, 1, lPos - 1), "'", "", True)
           sFieldName = StringFunctions.Replace(StringFunctions.Mid(sSelectedField, lPos + 1), "'", "", True)
           sClause = "DataViewName='" & sDataView & "'"
-          sTableName = DataMethods.gsGetDBValue(oClientInfo, "TableName", "tsDataViewTables", sClause, "", Data.PublicEnums.wfEnumDataSources.wfSysData)
+          sTableName = DataMethods.gsGetDBValue(oClientInfo, "TableName", "tsDataViewTables", sClause, "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
           sField = sTableName & "." & sFieldName
         End If
         If StringFunctions.InStr(0, sOrderField, sField, True) > 0 Then
@@ -40,7 +40,7 @@ Public Class DataViewTools
       If StringFunctions.Len(sOrderField) < 150 Then
         sSQL = "UPDATE tsUserDataViews " & " SET OrderField= $0$ " & " WHERE UserDataViewID=" & lUserDataViewID
         sSQL = StringFunctions.Replace(sSQL, "$0$", DataTools.gsStr2Sql(StringFunctions.Left(sOrderField, 150)), True)
-        DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+        DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       End If
       Return True
     Catch ex As Exception
@@ -58,7 +58,7 @@ Public Class DataViewTools
     Dim sOrderField As String = ""
     Dim sSQL As String
     Try
-      sOrderField = DataMethods.gsGetDBValue(oClientInfo, "OrderField", "tsUserDataViews", "UserDataViewID=" & lUserDataViewID, "", Data.PublicEnums.wfEnumDataSources.wfMainData)
+      sOrderField = DataMethods.gsGetDBValue(oClientInfo, "OrderField", "tsUserDataViews", "UserDataViewID=" & lUserDataViewID, "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       lPos = StringFunctions.InStr(1, sSelectedField, "_", True)
       If lPos > 0 Then
         If StringFunctions.InStr(1, sSelectedField, "UserAttributes", True) > 0 Then
@@ -67,7 +67,7 @@ Public Class DataViewTools
           sDataView = StringFunctions.Replace(StringFunctions.Mid(sSelectedField, 1, lPos - 1), "'", "", True)
           sFieldName = StringFunctions.Replace(StringFunctions.Mid(sSelectedField, lPos + 1), "'", "", True)
           sClause = "DataViewName='" & sDataView & "'"
-          sTableName = DataMethods.gsGetDBValue(oClientInfo, "TableName", "tsDataViewTables", sClause, "", Data.PublicEnums.wfEnumDataSources.wfSysData)
+          sTableName = DataMethods.gsGetDBValue(oClientInfo, "TableName", "tsDataViewTables", sClause, "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
           sField = sTableName & "." & sFieldName
         End If
         If StringFunctions.InStr(0, sOrderField, sField, True) > 0 Then
@@ -83,7 +83,7 @@ Public Class DataViewTools
       If StringFunctions.Len(sOrderField) < 150 Then
         sSQL = "UPDATE tsUserDataViews " & " SET OrderField= $0$ " & " WHERE UserDataViewID=" & lUserDataViewID
         sSQL = StringFunctions.Replace(sSQL, "$0$", DataTools.gsStr2Sql(StringFunctions.Left(sOrderField, 150)), True)
-        DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+        DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       End If
       Return True
     Catch ex As Exception
@@ -102,7 +102,7 @@ Public Class DataViewTools
     Dim sSQL As String
 
     Try
-      sOrderField = DataMethods.gsGetDBValue(oClientInfo, "OrderField", "tsUserDataViews", "UserDataViewID=" & lUserDataViewID, "", Data.PublicEnums.wfEnumDataSources.wfMainData)
+      sOrderField = DataMethods.gsGetDBValue(oClientInfo, "OrderField", "tsUserDataViews", "UserDataViewID=" & lUserDataViewID, "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       lPos = StringFunctions.InStr(1, sSelectedField, "_", True)
       If lPos > 0 Then
         If StringFunctions.InStr(1, sSelectedField, "UserAttributes", True) > 0 Then
@@ -111,7 +111,7 @@ Public Class DataViewTools
           sDataView = StringFunctions.Replace(StringFunctions.Mid(sSelectedField, 1, lPos - 1), "'", "", True)
           sFieldName = StringFunctions.Replace(StringFunctions.Mid(sSelectedField, lPos + 1), "'", "", True)
           sClause = "DataViewName='" & sDataView & "'"
-          sTableName = DataMethods.gsGetDBValue(oClientInfo, "TableName", "tsDataViewTables", sClause, "", Data.PublicEnums.wfEnumDataSources.wfSysData)
+          sTableName = DataMethods.gsGetDBValue(oClientInfo, "TableName", "tsDataViewTables", sClause, "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
           sField = sTableName & "." & sFieldName
         End If
         If StringFunctions.InStr(0, sOrderField, sField, True) = 0 Then
@@ -121,7 +121,7 @@ Public Class DataViewTools
       If StringFunctions.Len(sOrderField) < 150 Then
         sSQL = "UPDATE tsUserDataViews " & " SET OrderField= $0$ " & " WHERE UserDataViewID=" & lUserDataViewID
         sSQL = StringFunctions.Replace(sSQL, "$0$", DataTools.gsStr2Sql(StringFunctions.Left(sOrderField, 150)), True)
-        DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+        DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       End If
       Return True
     Catch ex As Exception
@@ -140,7 +140,7 @@ Public Class DataViewTools
     Dim sSQL As String
 
     Try
-      sOrderField = DataMethods.gsGetDBValue(oClientInfo, "OrderField", "tsUserDataViews", "UserDataViewID=" & lUserDataViewID, "", Data.PublicEnums.wfEnumDataSources.wfMainData)
+      sOrderField = DataMethods.gsGetDBValue(oClientInfo, "OrderField", "tsUserDataViews", "UserDataViewID=" & lUserDataViewID, "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       lPos = StringFunctions.InStr(1, sSelectedField, "_", True)
       If lPos > 0 Then
         If StringFunctions.InStr(1, sSelectedField, "UserAttributes", True) > 0 Then
@@ -149,7 +149,7 @@ Public Class DataViewTools
           sDataView = StringFunctions.Replace(StringFunctions.Mid(sSelectedField, 1, lPos - 1), "'", "", True)
           sFieldName = StringFunctions.Replace(StringFunctions.Mid(sSelectedField, lPos + 1), "'", "", True)
           sClause = "DataViewName='" & sDataView & "'"
-          sTableName = DataMethods.gsGetDBValue(oClientInfo, "TableName", "tsDataViewTables", sClause, "", Data.PublicEnums.wfEnumDataSources.wfSysData)
+          sTableName = DataMethods.gsGetDBValue(oClientInfo, "TableName", "tsDataViewTables", sClause, "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
           sField = sTableName & "." & sFieldName
         End If
         If StringFunctions.InStr(0, sOrderField, sField, True) > 0 Then
@@ -165,7 +165,7 @@ Public Class DataViewTools
         sSQL = "UPDATE tsUserDataViews " & " SET OrderField= " & "$0$" & " WHERE UserDataViewID=" & lUserDataViewID
         sSQL = StringFunctions.Replace(sSQL, "$0$", DataTools.gsStr2Sql(StringFunctions.Left(sOrderField, 150)), True)
 
-        DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+        DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       End If
       Return True
     Catch ex As Exception
@@ -197,7 +197,7 @@ Public Class DataViewTools
           sDataView = StringFunctions.Replace(StringFunctions.Mid(sFields(i), 1, lPos - 1), "'", "", True)
           sFieldName = StringFunctions.Replace(StringFunctions.Mid(sFields(i), lPos + 1), "'", "", True)
           sClause = "DataViewName='" & sDataView & "'"
-          sTableName = DataMethods.gsGetDBValue(oClientInfo, "TableName", "tsDataViewTables", sClause, "", Data.PublicEnums.wfEnumDataSources.wfSysData)
+          sTableName = DataMethods.gsGetDBValue(oClientInfo, "TableName", "tsDataViewTables", sClause, "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
           sOrderField = sOrderField & IIf(sOrderField <> "", ",", "") & sTableName & "." & sFieldName
         End If
       Next
@@ -205,7 +205,7 @@ Public Class DataViewTools
         sSQL = "UPDATE tsUserDataViews " & " SET OrderField= $0$ " & " WHERE UserDataViewID=" & lUserDataViewID
         If bDesc Then sOrderField = sOrderField & " DESC"
         sSQL = StringFunctions.Replace(sSQL, "$0$", DataTools.gsStr2Sql(StringFunctions.Left(sOrderField, 150)), True)
-        DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+        DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       End If
       Return True
     Catch ex As Exception
@@ -277,10 +277,10 @@ Public Class DataViewTools
       sXML = sXML & "<?xml version='1.0' encoding='iso-8859-1' ?>" & StringFunctions.vbCrLf
       sXML = sXML & "<wfDialogPage>" & StringFunctions.vbCrLf
       Do While Not oRs.EOF
-        lUseReferences = DataMethods.glGetDBValue(oClientInfo, "DialogType", "tsDataViewClauses", "DataViewName=" & DataTools.gsStr2Sql(oRs.Fields("DataViewName").sValue) & " AND FieldName=" & DataTools.gsStr2Sql(oRs.Fields("FieldName").sValue), 0, Data.PublicEnums.wfEnumDataSources.wfSysData)
-        sReferenceSrc = DataMethods.gsGetDBValue(oClientInfo, "ReferenceSrc", "tsDataViewClauses", "DataViewName=" & DataTools.gsStr2Sql(oRs.Fields("DataViewName").sValue) & " AND FieldName=" & DataTools.gsStr2Sql(oRs.Fields("FieldName").sValue), "", Data.PublicEnums.wfEnumDataSources.wfSysData)
-        sReferenceData = DataMethods.gsGetDBValue(oClientInfo, "ReferenceData", "tsDataViewClauses", "DataViewName=" & DataTools.gsStr2Sql(oRs.Fields("DataViewName").sValue) & " AND FieldName=" & DataTools.gsStr2Sql(oRs.Fields("FieldName").sValue), "", Data.PublicEnums.wfEnumDataSources.wfSysData)
-        sValueFieldName = DataMethods.gsGetDBValue(oClientInfo, "FieldDesc", "tsDataViewFields", "DataViewName=" & DataTools.gsStr2Sql(oRs.Fields("DataViewName").sValue) & " AND FieldName=" & DataTools.gsStr2Sql(oRs.Fields("FieldName").sValue), oRs.Fields("DataViewName").sValue & "_" & oRs.Fields("FieldName").sValue, Data.PublicEnums.wfEnumDataSources.wfSysData)
+        lUseReferences = DataMethods.glGetDBValue(oClientInfo, "DialogType", "tsDataViewClauses", "DataViewName=" & DataTools.gsStr2Sql(oRs.Fields("DataViewName").sValue) & " AND FieldName=" & DataTools.gsStr2Sql(oRs.Fields("FieldName").sValue), 0, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+        sReferenceSrc = DataMethods.gsGetDBValue(oClientInfo, "ReferenceSrc", "tsDataViewClauses", "DataViewName=" & DataTools.gsStr2Sql(oRs.Fields("DataViewName").sValue) & " AND FieldName=" & DataTools.gsStr2Sql(oRs.Fields("FieldName").sValue), "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+        sReferenceData = DataMethods.gsGetDBValue(oClientInfo, "ReferenceData", "tsDataViewClauses", "DataViewName=" & DataTools.gsStr2Sql(oRs.Fields("DataViewName").sValue) & " AND FieldName=" & DataTools.gsStr2Sql(oRs.Fields("FieldName").sValue), "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+        sValueFieldName = DataMethods.gsGetDBValue(oClientInfo, "FieldDesc", "tsDataViewFields", "DataViewName=" & DataTools.gsStr2Sql(oRs.Fields("DataViewName").sValue) & " AND FieldName=" & DataTools.gsStr2Sql(oRs.Fields("FieldName").sValue), oRs.Fields("DataViewName").sValue & "_" & oRs.Fields("FieldName").sValue, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         sName = "CompareValue_" & DataTypeFunctions.gsCStr(oRs.Fields("UserDataViewClauseID").Value)
         sXML = sXML & "<wfDialogRow>" & StringFunctions.vbCrLf
 
@@ -402,16 +402,16 @@ Public Class DataViewTools
     Dim sSQL As String
 
     Try
-      If DataMethods.gbDBExists(oClientInfo, "UserDataViewClauseID", "tsUserDataViewClauses", "UserDataViewClauseID=" & lUserDataViewClauseID, Data.PublicEnums.wfEnumDataSources.wfMainData) Then
+      If DataMethods.gbDBExists(oClientInfo, "UserDataViewClauseID", "tsUserDataViewClauses", "UserDataViewClauseID=" & lUserDataViewClauseID, Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
         gbDeleteDataViewClause(oClientInfo, lUserDataViewID, lUserDataViewClauseID)
         lID = lUserDataViewClauseID
       Else
         lID = RecordID.glGetNextRecordID(oClientInfo, "tsUserDataViewClauses")
         If sDataViewName = "" Then
-          sDataViewName = DataMethods.gsGetDBValue(oClientInfo, "DataViewName", "tsUserDataViewTables", "UserDataViewID=" & lUserDataViewID, "", Data.PublicEnums.wfEnumDataSources.wfMainData)
+          sDataViewName = DataMethods.gsGetDBValue(oClientInfo, "DataViewName", "tsUserDataViewTables", "UserDataViewID=" & lUserDataViewID, "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
         If sFieldName = "" Then
-          sFieldName = DataMethods.gsGetDBValue(oClientInfo, "FieldName", "tsUserDataViewFieldUsage", "UserDataViewID=" & lUserDataViewID & " AND DataViewName='" & sDataViewName & "'", "", Data.PublicEnums.wfEnumDataSources.wfMainData)
+          sFieldName = DataMethods.gsGetDBValue(oClientInfo, "FieldName", "tsUserDataViewFieldUsage", "UserDataViewID=" & lUserDataViewID & " AND DataViewName='" & sDataViewName & "'", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
       End If
 
@@ -425,7 +425,7 @@ Public Class DataViewTools
               DataTools.gsStr2Sql(sCompareValue1) & "," & _
               DataTools.gsStr2Sql(sCompareValue2) & "," & _
               DataTypeFunctions.gsCStr(lCompareType) & ")"
-      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       Return lID
     Catch ex As Exception
       oClientInfo.LogSysEvent("glSaveDataViewClause: " & StringFunctions.vbCrLf & ex.Message)
@@ -438,7 +438,7 @@ Public Class DataViewTools
       sSQL = "DELETE tsUserDataViewClauses " & _
        "WHERE UserDataViewID=" & lUserDataViewID & _
        " AND UserDataViewClauseID=" & lUserDataViewClauseID
-      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       gbDeleteDataViewClause = True
     Catch ex As Exception
       oClientInfo.LogSysEvent("gbDeleteDataViewClause: " & StringFunctions.vbCrLf & ex.Message)
@@ -482,7 +482,7 @@ Public Class DataViewTools
       sSQL = "UPDATE tsUserDataViewReferences " & _
              " SET JoinType=" & DataTypeFunctions.gsCStr(lJoinType) & _
              " WHERE " & sWhere
-      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       gbSetRefJoinType = True
 
     Catch ex As Exception
@@ -530,11 +530,11 @@ Public Class DataViewTools
       sWhere = " UserDataViewID = " & lUserDataViewID & _
             " AND (DataViewName =" & DataTools.gsStr2Sql(sDataViewName) & _
             " OR ReferenceViewName =" & DataTools.gsStr2Sql(sDataViewName) & ")"
-      lRet = DataMethods.glGetDBCount(oClientInfo, "tsUserDataViewReferences", sWhere, "*", Data.PublicEnums.wfEnumDataSources.wfMainData)
+      lRet = DataMethods.glGetDBCount(oClientInfo, "tsUserDataViewReferences", sWhere, "*", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       sWhere = " UserDataViewID = " & lUserDataViewID & _
           " AND (DataViewName =" & DataTools.gsStr2Sql(sReferenceViewName) & _
           " OR ReferenceViewName =" & DataTools.gsStr2Sql(sReferenceViewName) & ")"
-      lRet2 = DataMethods.glGetDBCount(oClientInfo, "tsUserDataViewReferences", sWhere, "*", Data.PublicEnums.wfEnumDataSources.wfMainData)
+      lRet2 = DataMethods.glGetDBCount(oClientInfo, "tsUserDataViewReferences", sWhere, "*", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       If lRet > 1 And lRet2 > 1 Then
         gbRefJoinIsRemovable = True
         Exit Function
@@ -558,7 +558,7 @@ Public Class DataViewTools
       sTableName = StringFunctions.Replace(sTableName, "'", "", True)
       sWhere = " UserDataViewID = " & lUserDataViewID & _
             " AND DataViewName ='" & sTableName & "'"
-      If DataMethods.gbDBExists(oClientInfo, "DataViewName", "tsUserDataViewTables", sWhere, Data.PublicEnums.wfEnumDataSources.wfMainData) Then
+      If DataMethods.gbDBExists(oClientInfo, "DataViewName", "tsUserDataViewTables", sWhere, Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
         gbAddUserDataViewTable = True
         Exit Function
       End If
@@ -567,15 +567,15 @@ Public Class DataViewTools
              "VALUES ($1$,'$2$')"
       sSQL = StringFunctions.Replace(sSQL, "$1$", DataTypeFunctions.gsCStr(lUserDataViewID), True)
       sSQL = StringFunctions.Replace(sSQL, "$2$", sTableName, True)
-      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
       sTables = gsGetUserDataViewTables(oClientInfo, lUserDataViewID, True)
       sSQL = " SELECT * FROM tsDataViewReferences" & _
              " WHERE  (DataViewName='" & sTableName & "' AND ReferenceViewName IN (" & sTables & "))" & _
              "OR (ReferenceViewName='" & sTableName & "' AND DataViewName IN (" & sTables & "))"
-      oRs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfSysData)
+      oRs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       Do While Not oRs.EOF
-        If Not DataMethods.gbDBExists(oClientInfo, "UserDataViewID", "tsUserDataViewReferences", "UserDataViewID=" & DataTypeFunctions.gsCStr(lUserDataViewID) & " AND DataViewName='" & oRs.Fields("DataViewName").sValue & "' AND ReferenceViewName='" & oRs.Fields("ReferenceViewName").sValue & "'", Data.PublicEnums.wfEnumDataSources.wfMainData) Then
+        If Not DataMethods.gbDBExists(oClientInfo, "UserDataViewID", "tsUserDataViewReferences", "UserDataViewID=" & DataTypeFunctions.gsCStr(lUserDataViewID) & " AND DataViewName='" & oRs.Fields("DataViewName").sValue & "' AND ReferenceViewName='" & oRs.Fields("ReferenceViewName").sValue & "'", Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
           sSQL = "INSERT tsUserDataViewReferences " & _
                   "(UserDataViewID,DataViewName,ReferenceViewName, JoinType) " & _
                   "VALUES ($1$,'$2$','$3$',$4$)"
@@ -583,7 +583,7 @@ Public Class DataViewTools
           sSQL = StringFunctions.Replace(sSQL, "$2$", oRs.Fields("DataViewName").sValue, True)
           sSQL = StringFunctions.Replace(sSQL, "$3$", oRs.Fields("ReferenceViewName").sValue, True)
           sSQL = StringFunctions.Replace(sSQL, "$4$", DataTypeFunctions.gsCStr(lJoinType), True)
-          DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+          DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
         oRs.MoveNext()
       Loop
@@ -623,9 +623,9 @@ Public Class DataViewTools
       Else
         sSQL = "SELECT DataViewName as tablename FROM tsDataViewTables ORDER BY DataViewName"
       End If
-      oRs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfSysData)
+      oRs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       Do While Not oRs.EOF
-        oRs2 = DataMethods.grsGetDBRecordset(oClientInfo, "DataviewDesc,PartnerID,ModuleID", "tsDataViewTables", "DataViewName='" & oRs.Fields("TableName").sValue & "'", "", "", Data.PublicEnums.wfEnumDataSources.wfSysData)
+        oRs2 = DataMethods.grsGetDBRecordset(oClientInfo, "DataviewDesc,PartnerID,ModuleID", "tsDataViewTables", "DataViewName='" & oRs.Fields("TableName").sValue & "'", "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If Not oRs2.EOF Then
           If Permissions.AddInModules.gbModuleAvailable(oClientInfo, oRs2.Item("PartnerID").sValue, oRs2.Item("ModuleID").sValue) Then
             If bSep Then oFS.bAppend(";")
@@ -704,7 +704,7 @@ Public Class DataViewTools
           sSQL = StringFunctions.Replace(sSQL, "$0$", DataTypeFunctions.gsCStr(lUserDataViewID), True)
           sSQL = StringFunctions.Replace(sSQL, "$1$", sDataView, True)
           sSQL = StringFunctions.Replace(sSQL, "$2$", sFieldName, True)
-          DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+          DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
       Next
       gbSaveUserDataViewFields = True
@@ -723,7 +723,7 @@ Public Class DataViewTools
              "VALUES ($1$,$2$)"
       sSQL = StringFunctions.Replace(sSQL, "$1$", DataTypeFunctions.gsCStr(lID), True)
       sSQL = StringFunctions.Replace(sSQL, "$2$", DataTools.gsStr2Sql(sDataViewDesc), True)
-      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
       glCreateUserDataView = lID
     Catch ex As Exception
       oClientInfo.LogSysEvent("glCreateUserDataView: " & StringFunctions.vbCrLf & ex.Message)
@@ -853,18 +853,18 @@ Public Class DataViewTools
             " AND DataViewName ='" & sTableName & "'"
 
       sSQL = "DELETE tsUserDataViewTables WHERE " & sWhere
-      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
       sSQL = "DELETE tsUserDataViewReferences" & _
            " WHERE DataViewName='" & sTableName & "'" & _
            " OR ReferenceViewName='" & sTableName & "'"
-      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
       sSQL = "DELETE tsDataViewFieldsUsage WHERE DataViewName='" & sTableName & "'"
-      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
       sSQL = "DELETE tsDataViewFieldsUsage WHERE DataViewName='" & sTableName & "'"
-      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfMainData)
+      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
       gbDelUserDataViewTable = True
 
@@ -880,8 +880,8 @@ Public Class DataViewTools
     Dim sField As String
     Dim sTable As String
 
-    oRsDel = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsDataViewDeleteUnused", "", "", "", Data.PublicEnums.wfEnumDataSources.wfSysData)
-    oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsUserDataviews", "", "", "", Data.PublicEnums.wfEnumDataSources.wfMainData)
+    oRsDel = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsDataViewDeleteUnused", "", "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+    oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsUserDataviews", "", "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
     Do While Not oRs.EOF
       bHasRef = False
@@ -889,7 +889,7 @@ Public Class DataViewTools
       Do While Not oRsDel.EOF
         sTable = oRsDel.Item("TableName").sValue
         sField = oRsDel.Item("FieldName").sValue
-        If DataMethods.gbDBExists(oClientInfo, sField, sTable, sField & " = " & oRs.Item("UserDataViewID").lValue, Data.PublicEnums.wfEnumDataSources.wfMainData) Then
+        If DataMethods.gbDBExists(oClientInfo, sField, sTable, sField & " = " & oRs.Item("UserDataViewID").lValue, Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
           bHasRef = True
         End If
         oRsDel.MoveNext()

@@ -46,7 +46,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
             // Only mandatory dimensions (Mandetory=-1) take part, in the product's OrderIndex
             // order. That order decides which dimension becomes the columns and which becomes the
             // rows.
-            ors = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductDimensions.*", "tdProductDimensions INNER JOIN tdDimensions ON tdProductDimensions.DimensionID=tdDimensions.DimensionID", "ProductID=" + lProductID.ToString() + " AND Mandetory=-1", "", "tdProductDimensions.OrderIndex", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+            ors = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductDimensions.*", "tdProductDimensions INNER JOIN tdDimensions ON tdProductDimensions.DimensionID=tdDimensions.DimensionID", "ProductID=" + lProductID.ToString() + " AND Mandetory=-1", "", "tdProductDimensions.OrderIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // The matrix can show at most two dimensions, one on each axis. Three or more fall
             // through to the combo layout below.
@@ -70,7 +70,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
                 while (!ors.EOF)
                 {
                     //Ausgabe Spaltennamen
-                    orsD = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    orsD = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // A dimension without any non-expired value cannot form columns, so the whole
                     // dialog is abandoned rather than half drawn.
                     if (orsD.EOF) return "";
@@ -102,7 +102,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
                         }
                         else
                         {
-                            orsDV = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            orsDV = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             // The arrays are 1-based: index 0 stays unused, so the row number lNr
                             // indexes them directly.
                             arrDim = new string[orsDV.RecordCount + 1];
@@ -265,7 +265,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
                 while (!ors.EOF)
                 {
                     // Ausgabe Dimensionsname
-                    sFldName = DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + ors.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    sFldName = DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + ors.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     sb.bAppend("<TR>");
                     sb.bAppend("     <TD class=\"dlgField\" style=\"width:20%;ALIGN:right\">" + StringFunctions.vbCrLf());
                     sb.bAppend(WebUtility.HtmlEncode(sFldName) + StringFunctions.vbCrLf());
@@ -398,53 +398,53 @@ namespace dorrador.FrontendApp.ASPStockVariants
                     // A PriceDecimals of -1 means "use the currency's decimals". The currency
                     // lookup defaults to 2 when no row is found. A missing PriceDecimals row
                     // yields 0 decimals. An lDialogType outside 1..5 leaves lDec at 0.
-                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdPriceLists", "PriceListID=" + lAddID, 0, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdPriceLists", "PriceListID=" + lAddID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lDec == -1)
                     {
-                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID=" + lAddID, "", PublicEnums.wfEnumDataSources.ReadOnlyCache);
-                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID=" + lAddID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     break;
                 //Lieferant
                 case 2:
-                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProductSuppliers", "ProductID=" + lProductID + " AND SupplierID=" + lAddID, 0, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProductSuppliers", "ProductID=" + lProductID + " AND SupplierID=" + lAddID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lDec == -1)
                     {
-                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProductSuppliers", "ProductID=" + lProductID + " AND SupplierID=" + lAddID, "", PublicEnums.wfEnumDataSources.ReadOnlyCache);
-                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProductSuppliers", "ProductID=" + lProductID + " AND SupplierID=" + lAddID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     break;
                 //Debitor
                 case 3:
-                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProductCustomers", "ProductID=" + lProductID + " AND CustomerID=" + lAddID, 0, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProductCustomers", "ProductID=" + lProductID + " AND CustomerID=" + lAddID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lDec == -1)
                     {
-                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProductCustomers", "ProductID=" + lProductID + " AND CustomerID=" + lAddID, "", PublicEnums.wfEnumDataSources.ReadOnlyCache);
-                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProductCustomers", "ProductID=" + lProductID + " AND CustomerID=" + lAddID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     break;
                 //Projekt
                 case 4:
-                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProductProjects", "ProductID=" + lProductID + " AND ProjectID=" + lAddID, 0, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProductProjects", "ProductID=" + lProductID + " AND ProjectID=" + lAddID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lDec == -1)
                     {
-                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProductProjects", "ProductID=" + lProductID + " AND ProjectID=" + lAddID, "", PublicEnums.wfEnumDataSources.ReadOnlyCache);
-                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProductProjects", "ProductID=" + lProductID + " AND ProjectID=" + lAddID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     break;
                 //Projekt Lieferant
                 case 5:
-                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdSupplierProjectProducts", "ProductID=" + lProductID + " AND SupplierProjectID=" + lAddID, 0, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdSupplierProjectProducts", "ProductID=" + lProductID + " AND SupplierProjectID=" + lAddID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lDec == -1)
                     {
-                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdSupplierProjectProducts", "ProductID=" + lProductID + " AND SupplierProjectID=" + lAddID, "", PublicEnums.wfEnumDataSources.ReadOnlyCache);
-                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdSupplierProjectProducts", "ProductID=" + lProductID + " AND SupplierProjectID=" + lAddID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     break;
             }
             // The matrix-or-combo decision counts only the dimensions left after the sInit
             // exclusion.
-            ors = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductDimensions.*,DimensionName", "tdProductDimensions INNER JOIN tdDimensions ON tdProductDimensions.DimensionID=tdDimensions.DimensionID", "ProductID=" + lProductID + " AND Mandetory=-1" + sADDClauseProd, "", "tdProductDimensions.OrderIndex", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+            ors = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductDimensions.*,DimensionName", "tdProductDimensions INNER JOIN tdDimensions ON tdProductDimensions.DimensionID=tdDimensions.DimensionID", "ProductID=" + lProductID + " AND Mandetory=-1" + sADDClauseProd, "", "tdProductDimensions.OrderIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (ors.RecordCount > 0 && ors.RecordCount < 3)
             {
@@ -459,7 +459,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
                 while (!ors.EOF)
                 {
                     //Ausgabe Spaltennamen
-                    orsD = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue + sADDClauseDims, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    orsD = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue + sADDClauseDims, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (orsD.EOF) return "";
 
                     // Width uses two extra shares here, because each column is a price box plus a
@@ -484,7 +484,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
                         }
                         else
                         {
-                            orsDV = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue + sADDClauseDims, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            orsDV = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue + sADDClauseDims, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             arrDim = new string[orsDV.RecordCount + 1];
                             arrVal = new string[orsDV.RecordCount + 1];
                             while (!orsDV.EOF)
@@ -724,44 +724,44 @@ namespace dorrador.FrontendApp.ASPStockVariants
             switch (lType)
             {
                 case 1:
-                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdPriceLists", "PriceListID=" + lAddID, 0, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdPriceLists", "PriceListID=" + lAddID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lDec == -1)
                     {
-                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID=" + lAddID, "", PublicEnums.wfEnumDataSources.ReadOnlyCache);
-                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID=" + lAddID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
 
                     break;
                 case 2:
-                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProductSuppliers", "ProductID=" + lProductID + " AND SupplierID=" + lAddID, 0, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProductSuppliers", "ProductID=" + lProductID + " AND SupplierID=" + lAddID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lDec == -1)
                     {
-                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProductSuppliers", "ProductID=" + lProductID + " AND SupplierID=" + lAddID, "", PublicEnums.wfEnumDataSources.ReadOnlyCache);
-                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProductSuppliers", "ProductID=" + lProductID + " AND SupplierID=" + lAddID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     break;
                 case 3:
-                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProductCustomers", "ProductID=" + lProductID + " AND CustomerID=" + lAddID, 0, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProductCustomers", "ProductID=" + lProductID + " AND CustomerID=" + lAddID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lDec == -1)
                     {
-                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProductCustomers", "ProductID=" + lProductID + " AND CustomerID=" + lAddID, "", PublicEnums.wfEnumDataSources.ReadOnlyCache);
-                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProductCustomers", "ProductID=" + lProductID + " AND CustomerID=" + lAddID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     break;
                 case 4:
-                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProductProjects", "ProductID=" + lProductID + " AND ProjectID=" + lAddID, 0, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProductProjects", "ProductID=" + lProductID + " AND ProjectID=" + lAddID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lDec == -1)
                     {
-                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProductProjects", "ProductID=" + lProductID + " AND ProjectID=" + lAddID, "", PublicEnums.wfEnumDataSources.ReadOnlyCache);
-                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProductProjects", "ProductID=" + lProductID + " AND ProjectID=" + lAddID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     break;
                 case 5:
-                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdSupplierProjectProducts", "ProductID=" + lProductID + " AND SupplierProjectID=" + lAddID, 0, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    lDec = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdSupplierProjectProducts", "ProductID=" + lProductID + " AND SupplierProjectID=" + lAddID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lDec == -1)
                     {
-                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdSupplierProjectProducts", "ProductID=" + lProductID + " AND SupplierProjectID=" + lAddID, "", PublicEnums.wfEnumDataSources.ReadOnlyCache);
-                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                        sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdSupplierProjectProducts", "ProductID=" + lProductID + " AND SupplierProjectID=" + lAddID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     break;
             }
@@ -847,19 +847,19 @@ namespace dorrador.FrontendApp.ASPStockVariants
                         case 1:
                             // Quantity>0 leaves out the quantity-0 row. That base price belongs to
                             // the dialog above, not to the tier list.
-                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPriceListProducts", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND PriceListID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPriceListProducts", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND PriceListID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             break;
                         case 2:
-                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductSupplierPrices", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND SupplierID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductSupplierPrices", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND SupplierID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             break;
                         case 3:
-                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductCustomerPrices", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND CustomerID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductCustomerPrices", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND CustomerID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             break;
                         case 4:
-                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductProjectPrices", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND ProjectID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductProjectPrices", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND ProjectID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             break;
                         case 5:
-                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSupplierProjectProductPrices", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND SupplierProjectID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSupplierProjectProductPrices", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND SupplierProjectID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             break;
                         default:
                             // An unknown lType returns an empty string even though the header was
@@ -937,7 +937,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
 
             lDec = 2;
 
-            ors = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductDimensions.*,DimensionName", "tdProductDimensions INNER JOIN tdDimensions ON tdProductDimensions.DimensionID=tdDimensions.DimensionID", "ProductID=" + lProductID + " AND Mandetory=-1" + sADDClauseProd, "", "tdProductDimensions.OrderIndex", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+            ors = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductDimensions.*,DimensionName", "tdProductDimensions INNER JOIN tdDimensions ON tdProductDimensions.DimensionID=tdDimensions.DimensionID", "ProductID=" + lProductID + " AND Mandetory=-1" + sADDClauseProd, "", "tdProductDimensions.OrderIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (ors.RecordCount > 0 && ors.RecordCount < 3)
             {
@@ -952,7 +952,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
                 while (!ors.EOF)
                 {
                     //Ausgabe Spaltennamen
-                    orsD = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue + sADDClauseDims, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    orsD = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue + sADDClauseDims, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (orsD.EOF) return "";
 
                     // Unlike the price dialog, only one extra share is reserved here even though
@@ -976,7 +976,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
                         }
                         else
                         {
-                            orsDV = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue + sADDClauseDims, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            orsDV = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue + sADDClauseDims, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             arrDim = new string[orsDV.RecordCount + 1];
                             arrVal = new string[orsDV.RecordCount + 1];
                             while (!orsDV.EOF)
@@ -1268,19 +1268,19 @@ namespace dorrador.FrontendApp.ASPStockVariants
                     {
                         case 1:
                             // Quantity>0 leaves out the base discount, as in the price version.
-                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDiscountListProducts", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND DiscountListID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDiscountListProducts", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND DiscountListID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             break;
                         case 2:
-                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductSupplierDiscounts", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND SupplierID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductSupplierDiscounts", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND SupplierID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             break;
                         case 3:
-                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductCustomerDiscounts", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND CustomerID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductCustomerDiscounts", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND CustomerID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             break;
                         case 4:
-                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductProjectDiscounts", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND ProjectID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductProjectDiscounts", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND ProjectID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             break;
                         case 5:
-                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSupplierProjectProductDiscounts", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND SupplierProjectID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            ors = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSupplierProjectProductDiscounts", "ProductID=" + lProductID + " AND VariantID=" + cVariantID + " AND SupplierProjectID=" + lAddID + " AND Quantity>0", "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             break;
                         default:
                             return "";
@@ -1367,18 +1367,18 @@ namespace dorrador.FrontendApp.ASPStockVariants
 
             // BaseDecimals -1 falls back to the currency's decimals, with a default of 2 when the
             // currency has no row.
-            lDec = DataMethods.glGetDBValue(oClientInfo, "BaseDecimals", "tdProducts", "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+            lDec = DataMethods.glGetDBValue(oClientInfo, "BaseDecimals", "tdProducts", "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lDec == -1)
             {
-                sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProducts", "ProductID=" + lProductID, "", PublicEnums.wfEnumDataSources.ReadOnlyCache);
-                lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProducts", "ProductID=" + lProductID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             
             // Zusatzfilter für Dimensionen
             string sFilterDimension = "ProductID=" + lProductID + " AND Mandetory=-1";
             if (!string.IsNullOrEmpty(sADDClauseDimension)) sFilterDimension = Extensions.gsClauseAnd(sFilterDimension, sADDClauseDimension);
-            ors = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductDimensions.*", "tdProductDimensions INNER JOIN tdDimensions ON tdProductDimensions.DimensionID=tdDimensions.DimensionID", sFilterDimension, "", "tdProductDimensions.OrderIndex", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+            ors = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductDimensions.*", "tdProductDimensions INNER JOIN tdDimensions ON tdProductDimensions.DimensionID=tdDimensions.DimensionID", sFilterDimension, "", "tdProductDimensions.OrderIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (ors.RecordCount > 0 && ors.RecordCount < 3)
             {
@@ -1427,13 +1427,13 @@ namespace dorrador.FrontendApp.ASPStockVariants
                         if (!string.IsNullOrEmpty(sADDClauseDimensionValues)) sFilterValues = Extensions.gsClauseAnd(sFilterValues, sADDClauseDimensionValues);
                         // DISTINCT is needed because the joins return one row per matching
                         // variant, which would repeat each value.
-                        orsD = DataMethods.grsGetDBRecordset(oClientInfo, "DISTINCT dv.*", sSQLValuesFrom, sFilterValues, "", "dv.OrderIndex,dv.ValueDesc", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                        orsD = DataMethods.grsGetDBRecordset(oClientInfo, "DISTINCT dv.*", sSQLValuesFrom, sFilterValues, "", "dv.OrderIndex,dv.ValueDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     else
                     {
                         sFilterValues = "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue;
                         if (!string.IsNullOrEmpty(sADDClauseDimensionValues)) sFilterValues = Extensions.gsClauseAnd(sFilterValues, sADDClauseDimensionValues);
-                        orsD = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", sFilterValues, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                        orsD = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", sFilterValues, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
 
                     if (orsD.EOF) return "";
@@ -1465,9 +1465,9 @@ namespace dorrador.FrontendApp.ASPStockVariants
                             // The row dimension values use the active-variant join too, but not
                             // the AddClauseDimensionValues filter.
                             if (bUIStyle)
-                                orsDV = DataMethods.grsGetDBRecordset(oClientInfo, "DISTINCT dv.*", sSQLValuesFrom, "dv.IsExpired=0 AND dv.DimensionID=" + ors.get_Fields("DimensionID").lValue, "", "dv.OrderIndex,dv.ValueDesc", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                                orsDV = DataMethods.grsGetDBRecordset(oClientInfo, "DISTINCT dv.*", sSQLValuesFrom, "dv.IsExpired=0 AND dv.DimensionID=" + ors.get_Fields("DimensionID").lValue, "", "dv.OrderIndex,dv.ValueDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             else
-                                orsDV = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                                orsDV = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             arrDim = new string[orsDV.RecordCount + 1];
                             arrVal = new string[orsDV.RecordCount + 1];
                             while (!orsDV.EOF)
@@ -1486,7 +1486,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
                         if (bShowAll)
                         {
                             sContent += "<TR>" + StringFunctions.vbCrLf();
-                            sContent += "<TD  class=\"dlgField\" width=\"" + lCount + "%\">Alle(" + WebUtility.HtmlEncode(DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + orsD.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.ReadOnlyCache)) + ")</TD>" + StringFunctions.vbCrLf();
+                            sContent += "<TD  class=\"dlgField\" width=\"" + lCount + "%\">Alle(" + WebUtility.HtmlEncode(DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + orsD.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData)) + ")</TD>" + StringFunctions.vbCrLf();
                             sFldName = ors.get_Fields("DimensionID").lValue + "-" + orsD.get_Fields("ValueID").lValue;
                             sContent += "<TD class=\"entryField\" ALIGN=\"center\" width=\"" + lCount + "%\"><INPUT style=\"text-align:right;width:100%\" TYPE=TEXT OnChange=\"SetDirty()\" ID=txtAll" + sFldName + " NAME=txtAll" + sFldName + "></INPUT>" + StringFunctions.vbCrLf();
                             sContent += "<INPUT TYPE=Text style=\"display:none\" ID=txtHAllStock" + sFldName + " NAME=txtHAllStock" + sFldName + " ></INPUT>" + StringFunctions.vbCrLf();
@@ -1538,11 +1538,11 @@ namespace dorrador.FrontendApp.ASPStockVariants
                                         if (ors.EOF)
                                         {
                                             ors.MovePrevious();
-                                            rowString.bAppend("<TD  class=\"dlgField\" width=\"" + lCount + "%\">Alle(" + WebUtility.HtmlEncode(DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + orsD.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.ReadOnlyCache)) + ")</TD>" + StringFunctions.vbCrLf());
+                                            rowString.bAppend("<TD  class=\"dlgField\" width=\"" + lCount + "%\">Alle(" + WebUtility.HtmlEncode(DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + orsD.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData)) + ")</TD>" + StringFunctions.vbCrLf());
                                         }
                                         else
                                         {
-                                            rowString.bAppend("<TD  class=\"dlgField\" width=\"" + lCount + "%\">Alle(" + WebUtility.HtmlEncode(DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + ors.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.ReadOnlyCache)) + ")</TD>" + StringFunctions.vbCrLf());
+                                            rowString.bAppend("<TD  class=\"dlgField\" width=\"" + lCount + "%\">Alle(" + WebUtility.HtmlEncode(DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + ors.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData)) + ")</TD>" + StringFunctions.vbCrLf());
                                             ors.MovePrevious();
                                         }
                                         rowString.bAppend("<TD></TD>" + StringFunctions.vbCrLf());
@@ -1804,14 +1804,14 @@ namespace dorrador.FrontendApp.ASPStockVariants
             sContent = "";
             sValid = "";
 
-            lDec = DataMethods.glGetDBValue(oClientInfo, "BaseDecimals", "tdProducts", "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+            lDec = DataMethods.glGetDBValue(oClientInfo, "BaseDecimals", "tdProducts", "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lDec == -1)
             {
-                sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProducts", "ProductID=" + lProductID, "", PublicEnums.wfEnumDataSources.ReadOnlyCache);
-                lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdProducts", "ProductID=" + lProductID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                lDec = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + Extensions.gs2Sql(sCurrUnit), 2, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
-            ors = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductDimensions.*,DimensionName", "tdProductDimensions INNER JOIN tdDimensions ON tdProductDimensions.DimensionID=tdDimensions.DimensionID", "ProductID=" + lProductID + " AND Mandetory=-1" + sADDClauseProd, "", "tdProductDimensions.OrderIndex", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+            ors = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductDimensions.*,DimensionName", "tdProductDimensions INNER JOIN tdDimensions ON tdProductDimensions.DimensionID=tdDimensions.DimensionID", "ProductID=" + lProductID + " AND Mandetory=-1" + sADDClauseProd, "", "tdProductDimensions.OrderIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (ors.RecordCount > 0 && ors.RecordCount < 3)
             {
@@ -1827,7 +1827,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
                 {
 
                     //Ausgabe Spaltennamen
-                    orsD = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue + sADDClauseDims, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                    orsD = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue + sADDClauseDims, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (orsD.EOF) return "";
 
                     // Two extra shares are reserved, for the row label and for the "all" column.
@@ -1850,7 +1850,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
                         }
                         else
                         {
-                            orsDV = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue + sADDClauseDims, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.ReadOnlyCache);
+                            orsDV = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionValues", "IsExpired=0 AND DimensionID=" + ors.get_Fields("DimensionID").lValue + sADDClauseDims, "", "OrderIndex,ValueDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             arrDim = new string[orsDV.RecordCount + 1];
                             arrVal = new string[orsDV.RecordCount + 1];
                             while (!orsDV.EOF)
@@ -1880,7 +1880,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
                                 sContent += "<TR>" + StringFunctions.vbCrLf();
                             }
 
-                            sContent += "<TD  class=\"dlgField\" width=\"" + lCount + "%\">Alle(" + WebUtility.HtmlEncode(DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + orsD.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.ReadOnlyCache)) + ")</TD>" + StringFunctions.vbCrLf();
+                            sContent += "<TD  class=\"dlgField\" width=\"" + lCount + "%\">Alle(" + WebUtility.HtmlEncode(DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + orsD.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData)) + ")</TD>" + StringFunctions.vbCrLf();
                             if (Extensions.bIsNotNullOrEmpty(sInit))
                                 sFldName = sInit + "_" + ors.get_Fields("DimensionID").lValue + "-" + orsD.get_Fields("ValueID").lValue;
                             else
@@ -1931,11 +1931,11 @@ namespace dorrador.FrontendApp.ASPStockVariants
                                         if (ors.EOF)
                                         {
                                             ors.MovePrevious();
-                                            sContent += "<TD  class=\"dlgField\" width=\"" + lCount + "%\">Alle(" + WebUtility.HtmlEncode(DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + orsD.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.ReadOnlyCache)) + ")</TD>" + StringFunctions.vbCrLf();
+                                            sContent += "<TD  class=\"dlgField\" width=\"" + lCount + "%\">Alle(" + WebUtility.HtmlEncode(DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + orsD.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData)) + ")</TD>" + StringFunctions.vbCrLf();
                                         }
                                         else
                                         {
-                                            sContent += "<TD  class=\"dlgField\" width=\"" + lCount + "%\">Alle(" + WebUtility.HtmlEncode(DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + ors.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.ReadOnlyCache)) + ")</TD>" + StringFunctions.vbCrLf();
+                                            sContent += "<TD  class=\"dlgField\" width=\"" + lCount + "%\">Alle(" + WebUtility.HtmlEncode(DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions", "DimensionID=" + ors.get_Fields("DimensionID").lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData)) + ")</TD>" + StringFunctions.vbCrLf();
                                             ors.MovePrevious();
                                         }
                                         sContent += "<TD></TD>" + StringFunctions.vbCrLf();

@@ -549,7 +549,7 @@ Public Class ASPShopAction
                                 sKey = Mid$(sKey, Len("Attribute_") + 1)
                                 sKey = Regex.Replace(sKey, "\W", "")
                                 ' read db-fieldtype
-                                lDBFieldType = glGetDBValue(oItem.oClientInfo, "AttributeType", "tdAttributes", "AttributeName=" & gsStr2Sql(sKey), 0, PublicEnums.wfEnumDataSources.wfDataSourceClient)
+                                lDBFieldType = glGetDBValue(oItem.oClientInfo, "AttributeType", "tdAttributes", "AttributeName=" & gsStr2Sql(sKey), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
                                 Select Case lDBFieldType
                                     Case 1
                                         ' The text is converted with glCInt, so it is compared as

@@ -43,7 +43,7 @@ Partial Public Class ASPShopConfigMain
 													   "tdWebShopEntitySites", _
 													   "ShopID=" & oShopItem.lShopID, , _
 													   "WebEntity", _
-													   wfEnumDataSources.wfSourceFile)
+													   wfEnumDataSources.wfDataSourceData)
 
 		' Each slot always writes both elements, so the dialog always receives 76 pairs
 		' whatever the table holds.

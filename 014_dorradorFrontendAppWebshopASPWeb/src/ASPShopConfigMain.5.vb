@@ -44,7 +44,7 @@ Partial Public Class ASPShopConfigMain
             sListID = "0"
         End If
         ' DB Feld sListID --> "PriceListID"
-        sCurrCode = dorrador.Sys.Data.DataMethods.gsGetDBValue(oShopItem.oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID=" & sListID, "", PublicEnums.wfEnumDataSources.cldRead)
+        sCurrCode = dorrador.Sys.Data.DataMethods.gsGetDBValue(oShopItem.oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID=" & sListID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 
         ' The combo value holds both parts, separated by ";", e.g. price list 12 with currency

@@ -308,9 +308,9 @@ Partial Public Class ASPShopConfigMain
             oShop.lShopID = 1
             oShop.oClientInfo = oClientInfo
             oShop.sLanguage = oShop.sLanguageInternal
-            oShop.sModulation = gsGetDBValue(oShop.oClientInfo, "Modulation", "tdWebshop", "WebshopID=" & oShop.lShopID, "", wfEnumDataSources.wfAdminDB)
+            oShop.sModulation = gsGetDBValue(oShop.oClientInfo, "Modulation", "tdWebshop", "WebshopID=" & oShop.lShopID, "", wfEnumDataSources.wfDataSourceData)
 
-            Dim oRecLanguages As Recordset = grsGetDBRecordset(oShop.oClientInfo, "ShopLanguage", "tdWebshopLanguages", "WebShopID=" & oShop.lShopID, "", "", wfEnumDataSources.wfAdminDB)
+            Dim oRecLanguages As Recordset = grsGetDBRecordset(oShop.oClientInfo, "ShopLanguage", "tdWebshopLanguages", "WebShopID=" & oShop.lShopID, "", "", wfEnumDataSources.wfDataSourceData)
 
 
             ' All rows for this catalog are deleted first, and then one row is inserted per

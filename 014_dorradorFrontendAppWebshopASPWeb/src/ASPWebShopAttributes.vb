@@ -105,7 +105,7 @@ Public Class ASPWebShopAttributes
         oRS = DataMethods.grsGetDBRecordset(oItem.oClientInfo, _
             "AttributeName", _
             "tdWebshopAttributes", _
-            "WebShopID=" & oItem.lShopID, "", "", wfEnumDataSources.wfDBDataSourceAll _
+            "WebShopID=" & oItem.lShopID, "", "", wfEnumDataSources.wfDataSourceData _
             )
 
         Do Until oRS.EOF
@@ -142,13 +142,13 @@ Public Class ASPWebShopAttributes
         oRSCatalog = DataMethods.grsGetDBRecordset(oItem.oClientInfo, _
             "pc.CatalogID,CatalogTree", _
             "tdProductCatalogProducts as pcp inner join tdProductCatalogs as pc on pc.CatalogID=pcp.CatalogID", _
-            "ProductID=" & lProductID, "", "", wfEnumDataSources.wfDBDataSourceAll)
+            "ProductID=" & lProductID, "", "", wfEnumDataSources.wfDataSourceData)
 
         Do While oRSCatalog.EOF = False
             oRS = DataMethods.grsGetDBRecordset(oItem.oClientInfo, _
                 "pca.AttributeName,CatalogTree,AttributeDesc,AttributeType", _
                 sFrom, _
-                "pc.CatalogID=" & oRSCatalog.Fields("CatalogID").sValue, "", "", wfEnumDataSources.wfDBDataSourceAll)
+                "pc.CatalogID=" & oRSCatalog.Fields("CatalogID").sValue, "", "", wfEnumDataSources.wfDataSourceData)
 
             Do While oRS.EOF = False
                 oAttribute = Nothing
@@ -194,7 +194,7 @@ Public Class ASPWebShopAttributes
 
         oRS = DataMethods.grsGetDBRecordset(oItem.oClientInfo, _
             "wa.AttributeName,AttributeDesc,AttributeType", _
-             sFrom, "", "", "", wfEnumDataSources.wfDBDataSourceAll)
+             sFrom, "", "", "", wfEnumDataSources.wfDataSourceData)
 
         Do Until oRS.EOF
             oAttribute = Nothing
@@ -230,12 +230,12 @@ Public Class ASPWebShopAttributes
         Dim oField As Field
         Dim sFieldName As String
 
-        lAddressID = DataMethods.glGetDBValue(oItem.oClientInfo, "AddressID", "tdCustomers", "CustomerID=" & oItem.lCustomerID, , wfEnumDataSources.wfDBDataSourceAll)
+        lAddressID = DataMethods.glGetDBValue(oItem.oClientInfo, "AddressID", "tdCustomers", "CustomerID=" & oItem.lCustomerID, , wfEnumDataSources.wfDataSourceData)
 
         oRS = DataMethods.grsGetDBRecordset(oItem.oClientInfo, _
            "*", _
            "tdAttributeValues", _
-           "EntityID=1000 and RecordID=" & lAddressID, "", "", wfEnumDataSources.wfDBDataSourceAll)
+           "EntityID=1000 and RecordID=" & lAddressID, "", "", wfEnumDataSources.wfDataSourceData)
 
         ' Only the first matching row is used.
         If oRS.EOF = False Then
@@ -295,7 +295,7 @@ Public Class ASPWebShopAttributes
         oRS = DataMethods.grsGetDBRecordset(oItem.oClientInfo, _
             "a.AttributeName,AttributeDesc,AttributeType", _
             sFrom, _
-            sWhere, "a.AttributeName,AttributeDesc,AttributeType", "", wfEnumDataSources.wfDBDataSourceAll)
+            sWhere, "a.AttributeName,AttributeDesc,AttributeType", "", wfEnumDataSources.wfDataSourceData)
 
         Do While oRS.EOF = False
             oAttribute = Nothing

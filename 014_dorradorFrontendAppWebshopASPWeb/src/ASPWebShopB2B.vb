@@ -48,7 +48,7 @@ Public Class ASPWebShopB2B
                         .bIsReadOnlyAccount = oItem.oClientInfo.gvntGetClientValue(.wfClientValueReadOnlyAccount, 0)
                         .lRepresentativeID = glCInt(oItem.oClientInfo.gvntGetClientValue(.wfClientValueRepresentativeID))
                         rs = grsGetDBRecordset(oItem.oClientInfo, "CurrencyUnit,PriceType,TaxEUCountry,Taxation,CurrSign,CurrDecimals,Country", "tdCustomers inner join tdCurrencies on CurrencyUnit=currunit" & _
-                                               " INNER JOIN tdAddresses ON tdAddresses.AddressID =tdCustomers.AddressID", "customerID=" & oItem.lCustomerID, , , wfEnumDataSources.wfSourceMemCacheDB)
+                                               " INNER JOIN tdAddresses ON tdAddresses.AddressID =tdCustomers.AddressID", "customerID=" & oItem.lCustomerID, , , wfEnumDataSources.wfDataSourceData)
                         .sCustomerCurrUnit = rs.Fields("CurrencyUnit").sValue
                         .sCustomerTaxEUCountry = rs.Fields("TaxEUCountry").sValue
                         .bCustomerPriceType = rs.Fields("PriceType").bValue
@@ -102,7 +102,7 @@ Public Class ASPWebShopB2B
         'Mailadresse aus weiteren Tabellen holen falls vorhanden
         rs = grsGetDBRecordset(oItem.oClientInfo, "c.CustomerID,ISNULL(WebEMail, EMail) as Mail", "tdAddresses as a, tdCustomers as c left join tdWebshopCustomers as wc on c.customerID = wc.customerID", _
                                         "c.AddressID=a.AddressID AND c.CustomerNumber='" & Replace(sCustomerNumber, "'", "''") & "'", _
-                                        "", , wfEnumDataSources.wfSourceMemCacheDB)
+                                        "", , wfEnumDataSources.wfDataSourceData)
 
         'Test ob auch EOF
         If rs.EOF Then
@@ -128,7 +128,7 @@ Public Class ASPWebShopB2B
         'Kennwort ermitteln
         lCustomerID = rs.Fields("CustomerID").sValue
 
-        sPassword = gsGetDBValue(oItem.oClientInfo, "CustomerPWD", "tdWebshopCustomerPassword", "CustomerID=" & lCustomerID, , wfEnumDataSources.wfSourceMemCacheDB)
+        sPassword = gsGetDBValue(oItem.oClientInfo, "CustomerPWD", "tdWebshopCustomerPassword", "CustomerID=" & lCustomerID, , wfEnumDataSources.wfDataSourceData)
         If sPassword = "" Then
             sPassword = gsCreatePassword(10)
             sPassword = oItem.gsEncrypt(sPassword)
@@ -275,7 +275,7 @@ Public Class ASPWebShopB2B
         If (bCheckLoginOK And oItem.lCustomerID <> 0) Then
             oItem.bIsB2BLogin = True
             ' Check ob customer NOCH eWebshopZugriff hat
-            If Not gbDBExists(oItem.oClientInfo, "customerID", "tdWebshopCustomers", "customerID=" & oItem.lCustomerID, wfEnumDataSources.wfSourceMemCacheDB) Then
+            If Not gbDBExists(oItem.oClientInfo, "customerID", "tdWebshopCustomers", "customerID=" & oItem.lCustomerID, wfEnumDataSources.wfDataSourceData) Then
                 Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValueLoginInfo)
                 oItem.sErrMessage = gsTranslateUserLanguage(oItem.oClientInfo, "Die Anmeldeinformationen sind nicht gültig! Bitte wenden Sie sich an den Shop-Betreiber.", oItem.sLanguage)
                 mbCheckLogin = False
@@ -283,7 +283,7 @@ Public Class ASPWebShopB2B
             End If
 
             rs = grsGetDBRecordset(oItem.oClientInfo, "CurrencyUnit,PriceType,TaxEUCountry,Taxation,CurrSign,CurrDecimals,Country,PaymentConditions", "tdCustomers inner join tdCurrencies on CurrencyUnit=currunit" & _
-                                                          " INNER JOIN tdAddresses on tdAddresses.AddressID=tdCustomers.AddressID", "customerID=" & oItem.lCustomerID, "", "", wfEnumDataSources.wfSourceMemCacheDB)
+                                                          " INNER JOIN tdAddresses on tdAddresses.AddressID=tdCustomers.AddressID", "customerID=" & oItem.lCustomerID, "", "", wfEnumDataSources.wfDataSourceData)
             oItem.sCustomerCurrUnit = rs.Fields("CurrencyUnit").sValue
             oItem.sCustomerCountry = rs.Fields("Country").sValue
             oItem.sCustomerTaxEUCountry = rs.Fields("TaxEUCountry").sValue

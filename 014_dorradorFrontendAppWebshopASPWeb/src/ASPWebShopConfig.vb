@@ -87,7 +87,7 @@ Public Class ASPWebShopConfig
 		Dim oRs As Recordset
 		Dim bRes As Boolean
 		
-		oRs = grsGetDBRecordset(oItem.oClientInfo, "*", "tsMarketPlace", "ShopName=" & gsStr2Sql(sName), DataSources:=PublicEnums.wfEnumDataSources.iDBDirect)
+		oRs = grsGetDBRecordset(oItem.oClientInfo, "*", "tsMarketPlace", "ShopName=" & gsStr2Sql(sName), DataSources:=PublicEnums.wfEnumDataSources.wfDataSourceData)
 		bRes = oRs.EOF
 		If bRes Then
 			gbCheckFolder = True

@@ -16,7 +16,7 @@ Public Class ASPWebShopEntityParams
             gsGetParam = gsGetDBValue(oItem.oClientInfo, "Param", _
                                       "tdWebShopEntityParams", _
                                       "WebShopID=" & oItem.lShopID & _
-                                      " AND WebEntity=" & lEntity, "", wfEnumDataSources.wfDatasourceAppendASP)
+                                      " AND WebEntity=" & lEntity, "", wfEnumDataSources.wfDataSourceData)
             mcolValues.Add(gsGetParam, "ID" & lEntity)
         End Try
     End Function
@@ -28,7 +28,7 @@ Public Class ASPWebShopEntityParams
             glGetShowCase = glGetDBValue(oItem.oClientInfo, "ShowCase", _
                                          "tdWebShopEntityParams", _
                                          "WebShopID=" & oItem.lShopID & _
-                                         " AND WebEntity=" & lEntity, 0, wfEnumDataSources.wfDatasourceAppendASP)
+                                         " AND WebEntity=" & lEntity, 0, wfEnumDataSources.wfDataSourceData)
             mcolShowCases.Add(glGetShowCase, "ID" & lEntity)
         End Try
     End Function
@@ -66,7 +66,7 @@ Public Class ASPWebShopEntityParams
     Public Function gbCacheParams(ByVal oItem As ASPWebShopItem) As String
         Dim rs As Recordset
 
-        rs = grsGetDBRecordset(oItem.oClientInfo, "WebEntity,Param,ShowCase", "tdWebShopEntityParams", "WebShopID=" & oItem.lShopID, "", "", wfEnumDataSources.wfDatasourceAppendASP)
+        rs = grsGetDBRecordset(oItem.oClientInfo, "WebEntity,Param,ShowCase", "tdWebShopEntityParams", "WebShopID=" & oItem.lShopID, "", "", wfEnumDataSources.wfDataSourceData)
         mcolValues = New Collection
         mcolShowCases = New Collection
         Do Until rs.EOF

@@ -37,7 +37,7 @@ Public Class ASPWebShopImageRef
       Catch
         rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID,ImageDesc", "tdWebShopImageReference",
         "WebShopID=" & oItem.lShopID & " AND ImageType=" & lImageType & " AND [Language]='" & ASPWebShopImages.gsSqlText(sLanguage) & "'", "", "",
-        wfEnumDataSources.wfSQLiteViaODBC)
+        wfEnumDataSources.wfDataSourceData)
 
         If Not rs.EOF Then
           lImageID = rs.Fields("ImageID").lValue
@@ -46,7 +46,7 @@ Public Class ASPWebShopImageRef
           ' Falls back to the internal language unless that is disabled. The result is cached
           ' under the requested language, so later calls for it reuse the fallback image.
           If oItem.sLanguageInternal <> sLanguage And Not oItem.bNoUseInternalLanguage Then
-            rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID,ImageDesc", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " AND ImageType=" & lImageType & " AND [Language]='" & ASPWebShopImages.gsSqlText(oItem.sLanguageInternal) & "'", "", "", wfEnumDataSources.wfSQLiteViaODBC)
+            rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID,ImageDesc", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " AND ImageType=" & lImageType & " AND [Language]='" & ASPWebShopImages.gsSqlText(oItem.sLanguageInternal) & "'", "", "", wfEnumDataSources.wfDataSourceData)
             If Not rs.EOF Then
               lImageID = rs.Fields("ImageID").lValue
               sImageDesc = rs.Fields("ImageDesc").sValue
@@ -89,14 +89,14 @@ Public Class ASPWebShopImageRef
           Catch
               rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID,ImageDesc", "tdWebShopImageReference", _
               "WebShopID=" & oItem.lShopID & " and  ImageType=" & lImageType & " AND [Language]='" & ASPWebShopImages.gsSqlText(sLanguage) & "'", "", "", _
-              wfEnumDataSources.wfSQLiteViaODBC)
+              wfEnumDataSources.wfDataSourceData)
 
               If Not rs.EOF Then
                   lImageID = rs.Fields("ImageID").lValue
                   sImageDesc = rs.Fields("ImageDesc").sValue
               Else
                   If oItem.sLanguageInternal <> sLanguage And Not oItem.bNoUseInternalLanguage Then
-                      rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID,ImageDesc", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " and  ImageType=" & lImageType & " AND [Language]='" & ASPWebShopImages.gsSqlText(oItem.sLanguageInternal) & "'", "", "", wfEnumDataSources.wfSQLiteViaODBC)
+                      rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID,ImageDesc", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " and  ImageType=" & lImageType & " AND [Language]='" & ASPWebShopImages.gsSqlText(oItem.sLanguageInternal) & "'", "", "", wfEnumDataSources.wfDataSourceData)
                       If Not rs.EOF Then
                           lImageID = rs.Fields("ImageID").lValue
                           sImageDesc = rs.Fields("ImageDesc").sValue
@@ -138,14 +138,14 @@ Public Class ASPWebShopImageRef
               sImageDesc = gsCStr(mcolImageDesc("ID" & lImageType & sLanguage))
           Catch
 
-              rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID,ImageDesc", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " and  ImageType=" & lImageType & " AND [Language]='" & ASPWebShopImages.gsSqlText(sLanguage) & "'", "", "", wfEnumDataSources.wfSQLiteViaODBC)
+              rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID,ImageDesc", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " and  ImageType=" & lImageType & " AND [Language]='" & ASPWebShopImages.gsSqlText(sLanguage) & "'", "", "", wfEnumDataSources.wfDataSourceData)
 
               If Not rs.EOF Then
                   lImageID = rs.Fields("ImageID").lValue
                   sImageDesc = rs.Fields("ImageDesc").sValue
               Else
                   If oItem.sLanguageInternal <> sLanguage And Not oItem.bNoUseInternalLanguage Then
-                      rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID,ImageDesc", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " and  ImageType=" & lImageType & " AND [Language]='" & ASPWebShopImages.gsSqlText(oItem.sLanguageInternal) & "'", "", "", wfEnumDataSources.wfSQLiteViaODBC)
+                      rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID,ImageDesc", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " and  ImageType=" & lImageType & " AND [Language]='" & ASPWebShopImages.gsSqlText(oItem.sLanguageInternal) & "'", "", "", wfEnumDataSources.wfDataSourceData)
                       If Not rs.EOF Then
                           lImageID = rs.Fields("ImageID").lValue
                           sImageDesc = rs.Fields("ImageDesc").sValue
@@ -183,7 +183,7 @@ Public Class ASPWebShopImageRef
           If sLanguage = "" Then sLanguage = oItem.sLanguage
           If sLanguage = "" Then sLanguage = oItem.sLanguageInternal
 
-          rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " and  ImageType=" & lImageType & " AND [Language]='" & ASPWebShopImages.gsSqlText(sLanguage) & "'", "", "", wfEnumDataSources.wfSQLiteViaODBC)
+          rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " and  ImageType=" & lImageType & " AND [Language]='" & ASPWebShopImages.gsSqlText(sLanguage) & "'", "", "", wfEnumDataSources.wfDataSourceData)
 
           If Not rs.EOF Then
               lImageID = rs.Fields("ImageID").lValue
@@ -222,15 +222,15 @@ Public Class ASPWebShopImageRef
     ' An empty language lists the images of every language of the shop.
     If sLanguage = "" Then
       rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID,
-                           "", "", wfEnumDataSources.wfSQLiteViaODBC)
+                           "", "", wfEnumDataSources.wfDataSourceData)
     Else
-      rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " AND [Language]='" & ASPWebShopImages.gsSqlText(sLanguage) & "'", "", "", wfEnumDataSources.wfSQLiteViaODBC)
+      rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " AND [Language]='" & ASPWebShopImages.gsSqlText(sLanguage) & "'", "", "", wfEnumDataSources.wfDataSourceData)
     End If
 
     ' The internal-language query only runs when the first query found no rows. With an empty
     ' language, that means the shop has no images at all.
     If rs.EOF And Not oItem.sLanguageInternal = sLanguage And Not oItem.bNoUseInternalLanguage Then
-      rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " AND [Language]='" & ASPWebShopImages.gsSqlText(oItem.sLanguageInternal) & "'", "", "", wfEnumDataSources.wfSQLiteViaODBC)
+      rs = grsGetDBRecordset(oItem.oClientInfo, "ImageID", "tdWebShopImageReference", "WebShopID=" & oItem.lShopID & " AND [Language]='" & ASPWebShopImages.gsSqlText(oItem.sLanguageInternal) & "'", "", "", wfEnumDataSources.wfDataSourceData)
     End If
 
     While Not rs.EOF

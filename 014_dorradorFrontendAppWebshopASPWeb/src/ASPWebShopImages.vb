@@ -12,7 +12,7 @@ Public Class ASPWebShopImages
   Public Shared Function gsGetImagePath(ByVal oItem As ASPWebShopItem, ByVal lImageID As Integer, Optional ByVal bFileOnly As Boolean = False) As String
     Dim sTmp As String
 
-    sTmp = gsGetDBValue(oItem.oClientInfo, "ImagePath", "tdWebShopImages", "ImageID=" & lImageID, "", wfEnumDataSources.wfSQLiteViaODBC)
+    sTmp = gsGetDBValue(oItem.oClientInfo, "ImagePath", "tdWebShopImages", "ImageID=" & lImageID, "", wfEnumDataSources.wfDataSourceData)
 
     If Not bFileOnly Then
       If sTmp <> "" Then

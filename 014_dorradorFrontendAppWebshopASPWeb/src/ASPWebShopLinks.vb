@@ -850,7 +850,7 @@ Public Class ASPWebShopLinks
 
     oFS.bAppend("<TABLE BORDER=""" & oItem.sDebugBorder & """ CELLSPACING=""1"" CELLPADDING=""0"" >")
     rs = grsGetDBRecordset(oItem.oClientInfo, "LanguageInternalID,LanguageID",
-                           "tdWebshopLanguages as wsl, tdUserlanguages as us", "Webshopid=1 and wsl.ShopLanguage = us.LanguageID", , , wfEnumDataSources.wfBound)
+                           "tdWebshopLanguages as wsl, tdUserlanguages as us", "Webshopid=1 and wsl.ShopLanguage = us.LanguageID", , , wfEnumDataSources.wfDataSourceData)
     Do Until rs.EOF
       oFS.bAppend("<TR " & sInfoTD & "><TD class=""" & oItem.wfStyleLinkList & """>")
       ' Image and text per language are found by offsetting the cache types with
@@ -869,7 +869,7 @@ Public Class ASPWebShopLinks
 
     oFS.bAppend("<TABLE BORDER=""" & oItem.sDebugBorder & """ CELLSPACING=""1"" CELLPADDING=""0"" >")
     rs = grsGetDBRecordset(oItem.oClientInfo, "LanguageInternalID,LanguageID",
-                           "tdWebshopLanguages as wsl, tdUserlanguages as us", "Webshopid=1 and wsl.ShopLanguage = us.LanguageID", , , wfEnumDataSources.wfBound)
+                           "tdWebshopLanguages as wsl, tdUserlanguages as us", "Webshopid=1 and wsl.ShopLanguage = us.LanguageID", , , wfEnumDataSources.wfDataSourceData)
     oFS.bAppend("<TR " & sInfoTD & ">")
     Do Until rs.EOF
       oFS.bAppend("<TD class=""" & oItem.wfStyleLinkList & """>")
@@ -985,7 +985,7 @@ Public Class ASPWebShopLinks
     sAlternativePath = oItem.sWebPageRoot & "/CustomUpload/" & sAlternativePath & "/"
 
     If lImageID <> "" Then
-      rs = grsGetDBRecordset(oItem.oClientInfo, "DocumentPath, d.DocumentType, DocumentDesc, ShowAsHTML", "tdDocuments As d inner join tsDocumentTypes as dt on d.DocumentType=dt.DocumentTypeID", "d.DocumentID = " & lImageID, , , wfEnumDataSources.wfBound)
+      rs = grsGetDBRecordset(oItem.oClientInfo, "DocumentPath, d.DocumentType, DocumentDesc, ShowAsHTML", "tdDocuments As d inner join tsDocumentTypes as dt on d.DocumentType=dt.DocumentTypeID", "d.DocumentID = " & lImageID, , , wfEnumDataSources.wfDataSourceData)
     End If
 
     oFS.bAppend ("<TABLE>")
@@ -1025,7 +1025,7 @@ Public Class ASPWebShopLinks
     Dim sReturn As String
 
     sReturn = sContent
-    rs = grsGetDBRecordset(oItem.oClientInfo, "SiteIDLinkList,SiteIDDetail", "tdWebShopEntitySites", "ShopID=" & oItem.lShopID & " AND WebEntity=" & lWebEntity, , , wfEnumDataSources.wfBound)
+    rs = grsGetDBRecordset(oItem.oClientInfo, "SiteIDLinkList,SiteIDDetail", "tdWebShopEntitySites", "ShopID=" & oItem.lShopID & " AND WebEntity=" & lWebEntity, , , wfEnumDataSources.wfDataSourceData)
 
     If rs.EOF Then
       sReturn = Replace(sReturn, oItem.wfCacheExternalDetail, "")

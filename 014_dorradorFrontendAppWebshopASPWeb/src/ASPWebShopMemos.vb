@@ -26,7 +26,7 @@ Public Class ASPWebShopMemoRef
 
         ' Language is the only text value in this filter, so its single quotes are doubled; shop
         ' ID and memo type are numbers. Rows come back in MemoPos order.
-        tRs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oItem.oClientInfo, "MemoID", "tdWebShopMemoReference", "WebShopID=" & oItem.lShopID & " and  MemoType=" & lMemoType & " AND [Language]='" & Strings.Replace(sLanguage, "'", "''") & "'", , "MemoPos", wfEnumDataSources.wfPreferCache)
+        tRs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oItem.oClientInfo, "MemoID", "tdWebShopMemoReference", "WebShopID=" & oItem.lShopID & " and  MemoType=" & lMemoType & " AND [Language]='" & Strings.Replace(sLanguage, "'", "''") & "'", , "MemoPos", wfEnumDataSources.wfDataSourceData)
 
         ' Each assigned memo becomes its own full-width table row, in MemoPos order. With no
         ' assignment the result is an empty string.
@@ -61,7 +61,7 @@ Public Class ASPWebShopMemoRef
         Dim tRs As Data.Recordset
         Dim sReturn As String = ""
 
-        tRs = Data.DataMethods.grsGetDBRecordset(oItem.oClientInfo, "MemoID", "tdWebShopMemoReference", "WebShopID=" & oItem.lShopID & " and  MemoType=" & lMemoType & " AND [Language]='" & Strings.Replace(sLanguage, "'", "''") & "'", , "MemoPos", wfEnumDataSources.wfPreferCache)
+        tRs = Data.DataMethods.grsGetDBRecordset(oItem.oClientInfo, "MemoID", "tdWebShopMemoReference", "WebShopID=" & oItem.lShopID & " and  MemoType=" & lMemoType & " AND [Language]='" & Strings.Replace(sLanguage, "'", "''") & "'", , "MemoPos", wfEnumDataSources.wfDataSourceData)
         ' Each row overwrites the previous value. Only the memo with the highest MemoPos is
         ' returned, or an empty string if none is assigned.
         While Not tRs.EOF
@@ -84,7 +84,7 @@ Public Class ASPWebShopMemoRef
         Dim lItemID As Integer
         Dim sToExecute As String
 
-        tRs = Data.DataMethods.grsGetDBRecordset(oItem.oClientInfo, "MemoID", "tdWebShopMemoReference", "WebShopID=" & oItem.lShopID & " and  MemoType=" & lMemoType & " AND [Language]='" & Strings.Replace(sLanguage, "'", "''") & "'", , "MemoPos", wfEnumDataSources.wfPreferCache)
+        tRs = Data.DataMethods.grsGetDBRecordset(oItem.oClientInfo, "MemoID", "tdWebShopMemoReference", "WebShopID=" & oItem.lShopID & " and  MemoType=" & lMemoType & " AND [Language]='" & Strings.Replace(sLanguage, "'", "''") & "'", , "MemoPos", wfEnumDataSources.wfDataSourceData)
         ' If an assignment already exists, only the first memo by MemoPos is updated in place. Any
         ' further assigned memos stay unchanged.
         If Not tRs.EOF Then
@@ -119,7 +119,7 @@ Public Class ASPWebShopMemos
     ''' <returns></returns>
     Public Shared Function gsGetMemo(ByVal oItem As ASPWebShopItem, ByVal lMemoID As Integer) As String
         Dim sReturn As String
-        sReturn = Data.DataMethods.gsGetDBValue(oItem.oClientInfo, "MemoContent", "tdWebShopMemos", "MemoID=" & lMemoID, , wfEnumDataSources.wfPreferCache)
+        sReturn = Data.DataMethods.gsGetDBValue(oItem.oClientInfo, "MemoContent", "tdWebShopMemos", "MemoID=" & lMemoID, , wfEnumDataSources.wfDataSourceData)
         Return sReturn
     End Function
 

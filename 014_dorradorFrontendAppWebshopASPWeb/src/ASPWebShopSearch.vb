@@ -309,7 +309,7 @@ Public Class ASPWebShopSearch
         Dim sList As String
 
         oRs = grsGetDBRecordset(oItem.oClientInfo, "ListValue", "tdAttributesLists", _
-                                  "AttributeName=" & gsStr2Sql(sAttribute), rsTableLevel:=wfEnumDataSources.wfDataSourceTableLevel2)
+                                  "AttributeName=" & gsStr2Sql(sAttribute), rsTableLevel:=wfEnumDataSources.wfDataSourceData)
 
         ' Builds two parallel ";"-joined lists, raw values and translated captions, in the same
         ' order and each with a leading ";". Values A and B give ";A;B". A value containing ";"

@@ -20,7 +20,7 @@ Partial Public Class ASPWebShopShoppingCart
             If sDeliveryAddressQuery <> "" Then
                 ' A customer row matching both this customer and the configured query turns
                 ' the delivery flag column off. An empty query leaves it on.
-                If DataMethods.gbDBExists(oItem.oClientInfo, "CustomerID", "tdCustomers", "CustomerID=" & oItem.lCustomerID & " AND " & sDeliveryAddressQuery, PublicEnums.wfEnumDataSources.dsDefault) Then
+                If DataMethods.gbDBExists(oItem.oClientInfo, "CustomerID", "tdCustomers", "CustomerID=" & oItem.lCustomerID & " AND " & sDeliveryAddressQuery, PublicEnums.wfEnumDataSources.wfDataSourceData) Then
                     isLastPOEditable = False
                 End If
             End If

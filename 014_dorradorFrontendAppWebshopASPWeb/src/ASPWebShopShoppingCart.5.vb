@@ -91,7 +91,7 @@ Partial Public Class ASPWebShopShoppingCart
 			' customer drops the attachment column, which narrows every colspan below.
 			sCBoxExcludeFromSplit = oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfWebShopCBoxExcludeFromSplit)
 			If sCBoxExcludeFromSplit <> "" Then
-				If gbDBExists(oItem.oClientInfo, "CustomerID", "tdCustomers", "CustomerID=" & oItem.lCustomerID & " AND " & sCBoxExcludeFromSplit, wfEnumDataSources.wfDBSQLServer) Then
+				If gbDBExists(oItem.oClientInfo, "CustomerID", "tdCustomers", "CustomerID=" & oItem.lCustomerID & " AND " & sCBoxExcludeFromSplit, wfEnumDataSources.wfDataSourceData) Then
 					bCBoxAttach = False
 				End If
 			End If
@@ -128,7 +128,7 @@ Partial Public Class ASPWebShopShoppingCart
 											"tdWebshopShipment inner join tdShipmentConditions on tdWebshopShipment.ShipmentCondName = tdShipmentConditions.ShipmentCondName",
 											"", "",
 											"tdShipmentConditions.ShipmentCondDesc",
-											wfEnumDataSources.wfDBSQLServer)
+											wfEnumDataSources.wfDataSourceData)
 
 				If Not rsTemp.EOF Then
 					oItem.sShipmentType = rsTemp("ShipmentCondName").sValue
@@ -151,7 +151,7 @@ Partial Public Class ASPWebShopShoppingCart
 			Else
 				sDescr = gsGetDBValue(oItem.oClientInfo, "ShipmentCondName",
 									"tdShipmentConditions", "ShipmentCondName=" & DataTools.gsStr2Sql(oItem.sShipmentType),
-									"", wfEnumDataSources.wfDBSQLServer)
+									"", wfEnumDataSources.wfDataSourceData)
 
 				csAdd &= "&nbsp;" & sDescr
 			End If
@@ -215,7 +215,7 @@ Partial Public Class ASPWebShopShoppingCart
 
 				sPaymentTypeTranslated = gsGetDBValue(oItem.oClientInfo, "ConditionDesc",
 														"tdPaymentConditions", "ConditionID=" & glCInt(oItem.oPaymentInfo.sPaymentType),
-														"", wfEnumDataSources.wfDBSQLServer)
+														"", wfEnumDataSources.wfDataSourceData)
 				sCBoxEditValue &= "&nbsp;" & sPaymentTypeTranslated
 			End If
 		End If
@@ -342,7 +342,7 @@ Partial Public Class ASPWebShopShoppingCart
 					sNewValue = sNewValue & gsTranslateUserLanguage(oItem.oClientInfo, " " & sCBoxText, oItem.sLanguage) & sLineBreak
 				End If
 				' The rate is read per tax key from tdTaxKeys, one query per tax line.
-				sNewValue = Replace(sNewValue, "$1$", gsGetDBValue(oItem.oClientInfo, "TaxRate", "tdTaxKeys", "TaxKey=" & oTax.lTaxKey, "", wfEnumDataSources.wfDBSQLServer), True)
+				sNewValue = Replace(sNewValue, "$1$", gsGetDBValue(oItem.oClientInfo, "TaxRate", "tdTaxKeys", "TaxKey=" & oTax.lTaxKey, "", wfEnumDataSources.wfDataSourceData), True)
 				sNewValue = Replace(sNewValue, "$2$", gsCurrFormat(oItem.oClientInfo, dTaxValue, oItem.sCurr, oItem.lCurrDecimals), True)
 				sNewValue = Replace(sNewValue, "$3$", oItem.sCurr, True)
 				sHTML.bAppend(sNewValue)

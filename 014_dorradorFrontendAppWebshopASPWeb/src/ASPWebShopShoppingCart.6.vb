@@ -85,7 +85,7 @@ Partial Public Class ASPWebShopShoppingCart
                 If (gbDBExists(oItem.oClientInfo, _
                     "CustomerID", "tdCustomers", _
                     "CustomerID=" & CStr(oItem.lCustomerID) & " AND " & sAGBTemplate, _
-                    wfEnumDataSources.wfDataSourceClient)) Then
+                    wfEnumDataSources.wfDataSourceData)) Then
                     ' The AGB template property holds an SQL condition that is ANDed onto the
                     ' customer ID filter. If the customer row matches, the standard WRR flag is
                     ' turned off, which also removes one column from every colspan below.

@@ -151,14 +151,14 @@ Partial Public Class ASPWebShopShoppingCart
 
                             lQuantityDecimals = glGetDBValue(oItem.oClientInfo, "BaseDecimals", _
                                                     "tdProducts", _
-                                                    "ProductID=" & glCInt(sBasketID), 0, wfEnumDataSources.dsNoConnect)
+                                                    "ProductID=" & glCInt(sBasketID), 0, wfEnumDataSources.wfDataSourceData)
 
                             ' Math.Round on a Decimal rounds half to even, so with 0 decimals
                             ' 2.5 becomes 2 and 3.5 becomes 4. A quantity that rounds to 0 is
                             ' not added.
                             dblQuantity = Math.Round(dblQuantity, lQuantityDecimals)
 
-                            sVariantDesc = gsGetDBValue(oItem.oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" & glCInt(sDeliveryInfo_Array(0)) & " AND ProductID=" & glCInt(sBasketID), "", wfEnumDataSources.dsNoConnect)
+                            sVariantDesc = gsGetDBValue(oItem.oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" & glCInt(sDeliveryInfo_Array(0)) & " AND ProductID=" & glCInt(sBasketID), "", wfEnumDataSources.wfDataSourceData)
 
 
                             ' ChrW(59) is ";". Product 12 with variant 7 gives the key "12;7",
@@ -191,7 +191,7 @@ Partial Public Class ASPWebShopShoppingCart
 
                         lQuantityDecimals = glGetDBValue(oItem.oClientInfo, "BaseDecimals", _
                                                 "tdProducts", _
-                                                "ProductID=" & glCInt(sBasketID), 0, wfEnumDataSources.dsNoConnect)
+                                                "ProductID=" & glCInt(sBasketID), 0, wfEnumDataSources.wfDataSourceData)
 
                         dblQuantity = Math.Round(dblQuantity, lQuantityDecimals)
 
@@ -239,7 +239,7 @@ Partial Public Class ASPWebShopShoppingCart
                 ' before summing. With 0 decimals, 1.4 and 1.4 give 1 + 1 = 2, not 3.
                 lQuantityDecimals = glGetDBValue(oItem.oClientInfo, "BaseDecimals", _
                                                         "tdProducts", _
-                                                        "ProductID=" & glCInt(sBasketID), 0, wfEnumDataSources.dsNoConnect)
+                                                        "ProductID=" & glCInt(sBasketID), 0, wfEnumDataSources.wfDataSourceData)
                 For lCount = 0 To UBound(sID)
 
                     If Not sID(lCount) = "" And IsNumeric(sID(lCount)) Then
@@ -254,7 +254,7 @@ Partial Public Class ASPWebShopShoppingCart
                         dblQuantity = Math.Round(dblQuantity, lQuantityDecimals)
                         dblQuantitySum = dblQuantitySum + dblQuantity
 
-                        sVariantDesc = gsGetDBValue(oItem.oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" & glCInt(sDeliveryInfo_Array(lCount)) & " AND ProductID=" & glCInt(sBasketID), "", wfEnumDataSources.dsNoConnect)
+                        sVariantDesc = gsGetDBValue(oItem.oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" & glCInt(sDeliveryInfo_Array(lCount)) & " AND ProductID=" & glCInt(sBasketID), "", wfEnumDataSources.wfDataSourceData)
 
                         ' The previous sVariantInfo is passed in so the text accumulates
                         ' across all variants of this product.
@@ -401,7 +401,7 @@ Partial Public Class ASPWebShopShoppingCart
                         ' method keeps in lPriceDecimals.
                         lPriceDecimals = glGetDBValue(oItem.oClientInfo, "BaseDecimals", _
                                                 "tdProducts", _
-                                                "ProductID=" & glCInt(sBasketID), 0, wfEnumDataSources.dsNoConnect)
+                                                "ProductID=" & glCInt(sBasketID), 0, wfEnumDataSources.wfDataSourceData)
 
                         dblQuantity = Math.Round(dblQuantity, lPriceDecimals)
 

@@ -92,7 +92,7 @@ Public Class ASPWebShopStyles
         sSQL = Replace(sSQL, "$2$", msQuoteSQL(sStyleName))
         sSQL = Replace(sSQL, "$3$", msQuoteSQL(sStyleProperty))
 
-        sValue = gsGetDBValue(oItem.oClientInfo, "StylePropertyValue", "tdWebShopStyles", sSQL, "", PublicEnums.wfEnumDataSources.wfDataSourceStandard)
+        sValue = gsGetDBValue(oItem.oClientInfo, "StylePropertyValue", "tdWebShopStyles", sSQL, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         Return sValue
 
@@ -150,7 +150,7 @@ Public Class ASPWebShopStyles
         sSQL = Replace(sSQL, "$2$", msQuoteSQL(sStyleName))
 
         grsGetStyleCache = grsGetDBRecordset(oItem.oClientInfo, "StyleName,StyleProperty,StylePropertyValue", _
-                "tdWebShopStyles", sSQL, "", "", PublicEnums.wfEnumDataSources.wfDataSourceStandard)
+                "tdWebShopStyles", sSQL, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
     End Function
 

@@ -70,7 +70,7 @@ Public Class ASPWebShopSubGroups
         If oItem.sGroup = "" Then
             szCatalogTree = ""
         Else
-            szCatalogTree = DataMethods.gsGetDBValue(oItem.oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" & DataTools.gsStr2Sql(oItem.sGroup), "", PublicEnums.wfEnumDataSources.wfDataSourceClient)
+            szCatalogTree = DataMethods.gsGetDBValue(oItem.oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" & DataTools.gsStr2Sql(oItem.sGroup), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
 
         ' Each underscore in a LIKE pattern matches exactly one character, so only trees that are
@@ -100,7 +100,7 @@ Public Class ASPWebShopSubGroups
             sCatalogDescription = DataMethods.gsGetDBValue(oItem.oClientInfo, "DescriptionTextLong", _
                                  "tdProductCatalogDesc", "CatalogID=" & DataTools.gsStr2Sql(oItem.sGroup) & _
                                  " AND Language=" & DataTools.gsStr2Sql(oItem.sLanguage), _
-                                 "", PublicEnums.wfEnumDataSources.wfDataSourceClient)
+                                 "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             If sCatalogDescription <> "" Then
                 s.bAppend("<TR width=""100%"">")
                 s.bAppend(msGetCatalogText(oItem, sCatalogDescription) & StringFunctions.vbCrLf())
@@ -423,7 +423,7 @@ Public Class ASPWebShopSubGroups
                     "DocumentPath, d.DocumentType, DocumentDesc, ShowAsHTML", _
                     "tdDocuments As d inner join tsDocumentTypes as dt on d.DocumentType=dt.DocumentTypeID", _
                     "d.DocumentID = " & lImageID, _
-                    "", "", PublicEnums.wfEnumDataSources.wfDataSourceClient)
+                    "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         s.bAppend("<TABLE BORDER=" & oItem.sDebugBorder & ">")
 
@@ -478,7 +478,7 @@ Public Class ASPWebShopSubGroups
         i = DataMethods.glGetDBCount(oItem.oClientInfo, "tdWebshopContent", _
                                      "WebshopID=1 and Type=" & ASPWebShopEnum.wfEnumShopPages.wfShopDetailsSubEntry & _
                                      " AND RowID=1", _
-                                     "*", PublicEnums.wfEnumDataSources.wfDataSourceClient)
+                                     "*", PublicEnums.wfEnumDataSources.wfDataSourceData)
         s.bAppend("<TR>")
         s.bAppend("<TD colspan=" & (i + 2) & " " & "Class=""" & oItem.wfStyleDetailProductList & """ >")
         s.bAppend(sDescriptionText)

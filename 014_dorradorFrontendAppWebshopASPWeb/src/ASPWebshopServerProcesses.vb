@@ -18,7 +18,7 @@ Public Class CreateAttibutePrice
 
     Dim sList As New FastString
     Dim rs As Recordset
-    rs = DataMethods.grsGetDBRecordset(oClientInfo, "ProductID", "tdWebShopProducts", "", "", "", wfEnumDataSources.wfModuleData)
+    rs = DataMethods.grsGetDBRecordset(oClientInfo, "ProductID", "tdWebShopProducts", "", "", "", wfEnumDataSources.wfDataSourceData)
     While Not rs.EOF
       If sList.sString <> "" Then sList.bAppend(";")
       sList.bAppend(rs("ProductID").sValue)
@@ -36,7 +36,7 @@ Public Class CreateAttibutePrice
     oParams.Prop("AttributeName") = xDoc.selectSingleNode("//*/txtAttributesName").text
     ' The type is looked up once per batch by attribute name and is 0 when no attribute has that
     ' name. bProcessItem then takes the Case Else branch.
-    oParams.Prop("AttributeType") = DataMethods.glGetDBValue(oClientInfo, "AttributeType", "tdAttributes", "AttributeName=" & Sys.Data.DataTools.gsStr2Sql(oParams.sProp("AttributeName", "")), 0, wfEnumDataSources.wfModuleData)
+    oParams.Prop("AttributeType") = DataMethods.glGetDBValue(oClientInfo, "AttributeType", "tdAttributes", "AttributeName=" & Sys.Data.DataTools.gsStr2Sql(oParams.sProp("AttributeName", "")), 0, wfEnumDataSources.wfDataSourceData)
     Return True
   End Function
 
@@ -65,7 +65,7 @@ Public Class CreateAttibutePrice
       ' Each product has at most one attribute row for EntityID 2000. Without one, a row is
       ' inserted; otherwise only this attribute's column is updated and the other Attr_ columns
       ' are kept.
-      If Not DataMethods.gbDBExists(oClientInfo, "RecordID", "tdAttributeValues", sWhere, wfEnumDataSources.wfModuleData) Then
+      If Not DataMethods.gbDBExists(oClientInfo, "RecordID", "tdAttributeValues", sWhere, wfEnumDataSources.wfDataSourceData) Then
         ' $1$ is the column suffix, $2$ the product ID and $3$ the formatted price. For example,
         ' name "Price", item "17" and a float price of 12.5 give INSERT
         ' tdAttributeValues(RecordID,EntityID,Attr_Price) VALUES(17,2000, 12.5).
@@ -168,7 +168,7 @@ Public Class SendWebshopPWDProcess
         ' A group's tree value is a prefix of its subgroups' values, so LIKE tree% matches the
         ' group itself and all of its descendants. If the group has no tree value, only the
         ' exact group is used, because LIKE '%' alone would match every group.
-        sRootGroupTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" & DataTools.gsStr2Sql(sCustomerGroup), "", wfEnumDataSources.wfModuleData)
+        sRootGroupTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" & DataTools.gsStr2Sql(sCustomerGroup), "", wfEnumDataSources.wfDataSourceData)
         If sRootGroupTree <> "" Then
           sClause = DataTools.gsClauseAnd(sClause, "CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " & DataTools.gsStr2Sql(sRootGroupTree & "%") & ")")
         Else
@@ -179,7 +179,7 @@ Public Class SendWebshopPWDProcess
 
     Dim rs As Recordset
     ' The inner join lists only customers that have both a webshop record and a customer record.
-    rs = DataMethods.grsGetDBRecordset(oClientInfo, "tdWebshopCustomers.CustomerID", "tdWebshopCustomers inner join tdCustomers on tdWebshopCustomers.CustomerID = tdCustomers.CustomerID", sClause, "", "", wfEnumDataSources.wfModuleData)
+    rs = DataMethods.grsGetDBRecordset(oClientInfo, "tdWebshopCustomers.CustomerID", "tdWebshopCustomers inner join tdCustomers on tdWebshopCustomers.CustomerID = tdCustomers.CustomerID", sClause, "", "", wfEnumDataSources.wfDataSourceData)
     While Not rs.EOF
       If sList.sString <> "" Then sList.bAppend(";")
       sList.bAppend(rs("CustomerID").sValue)
@@ -210,7 +210,7 @@ Public Class SendWebshopPWDProcess
       Dim sCustomerNumber As String = ""
 
       Dim rs As RecordSet
-      rs = DataMethods.grsGetDBRecordset(oClientInfo, "Language,CustomerNumber", "tdAddresses inner join tdCustomers on tdAddresses.AddressID = tdCustomers.AddressID", "tdCustomers.CustomerID=" & lCustomerID, "", "", wfEnumDataSources.wfModuleData)
+      rs = DataMethods.grsGetDBRecordset(oClientInfo, "Language,CustomerNumber", "tdAddresses inner join tdCustomers on tdAddresses.AddressID = tdCustomers.AddressID", "tdCustomers.CustomerID=" & lCustomerID, "", "", wfEnumDataSources.wfDataSourceData)
       If Not rs.EOF Then
         sLanguage = rs("Language").sValue
         sCustomerNumber = rs("CustomerNumber").sValue
@@ -218,7 +218,7 @@ Public Class SendWebshopPWDProcess
 
       ' The address language is kept only if it is set up as a shop language. Otherwise the
       ' shop's internal language is used.
-      If sLanguage <> "" Then sLanguage = DataMethods.gsGetDBValue(oClientInfo, "ShopLanguage", "tdWebShopLanguages", "ShopLanguage=" & Sys.Data.DataTools.gsStr2Sql(sLanguage), "", wfEnumDataSources.wfModuleData)
+      If sLanguage <> "" Then sLanguage = DataMethods.gsGetDBValue(oClientInfo, "ShopLanguage", "tdWebShopLanguages", "ShopLanguage=" & Sys.Data.DataTools.gsStr2Sql(sLanguage), "", wfEnumDataSources.wfDataSourceData)
       If sLanguage <> "" Then
         oShop.sLanguage = sLanguage
       Else

@@ -75,7 +75,7 @@ Partial Public Class ASPWebShopShoppingCart
         If bOrderField Then
             sCustomerCheckCustomerProperty = oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfPropOrderFieldCustomerRestrictionFilter, 0, False)
             If Not sCustomerCheckCustomerProperty = "" Then
-                bExists = gbDBExists(oItem.oClientInfo, "CustomerID", "tdCustomers", "CustomerID=" & oItem.lCustomerID & " AND " & sCustomerCheckCustomerProperty, wfEnumDataSources.wfDataValues)
+                bExists = gbDBExists(oItem.oClientInfo, "CustomerID", "tdCustomers", "CustomerID=" & oItem.lCustomerID & " AND " & sCustomerCheckCustomerProperty, wfEnumDataSources.wfDataSourceData)
                 If bExists Then
                     bOrderField = False
                 End If
@@ -113,7 +113,7 @@ Partial Public Class ASPWebShopShoppingCart
 
             sMainVariant = msGetText(xChild, oItem.wfClientValueProductsProductMainVariant)
             adVariants = Sys.Tools.StringFunctions.Split(sMainVariant, "$;$")
-            bTaxActive = glGetDBValue(oItem.oClientInfo, "VariantPrices", "tdProducts", "ProductID=" & Sys.Tools.DataTypeFunctions.glCInt(sProductID), -1, wfEnumDataSources.wfDataValues) = 0
+            bTaxActive = glGetDBValue(oItem.oClientInfo, "VariantPrices", "tdProducts", "ProductID=" & Sys.Tools.DataTypeFunctions.glCInt(sProductID), -1, wfEnumDataSources.wfDataSourceData) = 0
 
             sSQL = "Select p.ProductNumber, p.Name1, p.Name2, p.Matchcode, p.PriceUnit, p.BaseUnit, isnull(Salesunit,baseunit) as SalesUnit From tdProducts as p WHERE p.ProductID = $1$"
             sSQL = Sys.Tools.StringFunctions.Replace(sSQL, "$1$", CStr(Sys.Tools.DataTypeFunctions.glCInt(sProductID)), True)
@@ -354,7 +354,7 @@ Partial Public Class ASPWebShopShoppingCart
                 sCustomerCheckProductProperty = oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfPropOrderFieldProductRestrictionFilter, 0, False)
                 Try
                     If Not sCustomerCheckProductProperty = "" Then
-                        bExists = gbDBExists(oItem.oClientInfo, "ProductID", "tdProducts", "ProductID=" & Sys.Tools.DataTypeFunctions.glCInt(sProductID) & " AND " & sCustomerCheckProductProperty, wfEnumDataSources.wfDataValues)
+                        bExists = gbDBExists(oItem.oClientInfo, "ProductID", "tdProducts", "ProductID=" & Sys.Tools.DataTypeFunctions.glCInt(sProductID) & " AND " & sCustomerCheckProductProperty, wfEnumDataSources.wfDataSourceData)
                         If Not bExists Then
                             bShowPrice = False
                         End If
@@ -364,7 +364,7 @@ Partial Public Class ASPWebShopShoppingCart
                 sCustomerCheckCustomerProperty = oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfPropOrderFieldCustomerRestrictionFilter, 0, False)
                 Try
                     If Not sCustomerCheckCustomerProperty = "" Then
-                        bExists = gbDBExists(oItem.oClientInfo, "CustomerID", "tdCustomers", "CustomerID=" & oItem.lCustomerID & " AND " & sCustomerCheckCustomerProperty, wfEnumDataSources.wfDataValues)
+                        bExists = gbDBExists(oItem.oClientInfo, "CustomerID", "tdCustomers", "CustomerID=" & oItem.lCustomerID & " AND " & sCustomerCheckCustomerProperty, wfEnumDataSources.wfDataSourceData)
                         If bExists Then
                             bShowPrice = False
                         End If

@@ -62,7 +62,7 @@ Partial Public Class ASPWebShopShoppingCart
         Dim sParam As String = oItem.sParam
         lPayment = oItem.oPaymentInfo.glPaymentType(oItem)
         ' The add-in class is looked up by payment type ID.
-        Dim cName As String = gsGetDBValue(oItem.oClientInfo, "AddInClass", "tsWebShopAddIn", "AddInID=" & lPayment, "", wfEnumDataSources.wfSourceStandard)
+        Dim cName As String = gsGetDBValue(oItem.oClientInfo, "AddInClass", "tsWebShopAddIn", "AddInID=" & lPayment, "", wfEnumDataSources.wfDataSourceData)
         ' The split happens before the "WF" prefix is stripped. So "WFPay.Card" gives "WFPay" as
         ' first argument and "dorrador.FrontendApp.Webshop.Addins.Pay.Card" as second.
         asTemp = StringFunctions.Split(cName, ".")

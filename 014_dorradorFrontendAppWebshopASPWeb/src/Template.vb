@@ -219,7 +219,7 @@ Public Class ASPWebShopAddIns
         Dim sSQL As String
 
         'assign AddIn name
-        sName = DataMethods.gsGetDBValue(oItem.oClientInfo, "AddInDescription", "tsWebShopAddIn", "AddInID=" & lAddInID & "", "", PublicEnums.wfEnumDataSources.enuAllCustomers)
+        sName = DataMethods.gsGetDBValue(oItem.oClientInfo, "AddInDescription", "tsWebShopAddIn", "AddInID=" & lAddInID & "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         'create SQL statement
         sSQL = "INSERT tdWebShopAddIns(WebShopID, AddInID, AddInDescription) " _
@@ -245,7 +245,7 @@ lErrorHandler:
         Dim rsData As Recordset
         gsGetAddInNames = ""
         rsData = DataMethods.grsGetDBRecordset(oItem.oClientInfo, "AddInID", "tdWebShopAddIns", _
-                                                    "WebShopID=" & oItem.lShopID, "", "", PublicEnums.wfEnumDataSources.enuCustomersOnly)
+                                                    "WebShopID=" & oItem.lShopID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
         ' This returns the shop's add-in IDs joined by ";", or "" when the shop has none. Only
         ' customer data is read here.
         While Not rsData.EOF
@@ -278,7 +278,7 @@ lErrorHandler:
         If sImageURL <> "" Then
             sLink = ASPWebShopLink.sGetImageLink(oItem, DataTypeFunctions.gsCStr(lAddIn), oItem.sGroup, oItem.sLanguage, ASPWebShopEnum.wfEnumActionType.wfActionAddin, sImageURL, sAltText, "")
         Else
-            sURL = DataMethods.gsGetDBValue(oItem.oClientInfo, "AddInDescription", "tsWebShopAddIn", "AddInID=" & lAddIn, "", PublicEnums.wfEnumDataSources.enuAllCustomers)
+            sURL = DataMethods.gsGetDBValue(oItem.oClientInfo, "AddInDescription", "tsWebShopAddIn", "AddInID=" & lAddIn, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             ' An add-in without a description falls back to "(Text)" before translation.
             If sURL = "" Then sURL = "(Text)"
             sURL = Main.Dictionary.gsTranslateUserLanguage(oItem.oClientInfo, sURL, oItem.sLanguage)
@@ -297,7 +297,7 @@ lErrorHandler:
 
         'get form/menu item for actionbutton
         rsData = DataMethods.grsGetDBRecordset(oItem.oClientInfo, "aa.AddInID,ActionButton,ActionButtonVariable,ShowB2B,IsPayment", "tsWebShopAddInAction as aa inner join tsWebShopAddIn as a on a.AddinID = aa.AddInID", _
-                                               "", "", "", PublicEnums.wfEnumDataSources.enuAllCustomers)
+                                               "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         ' If the key is missing, Item fails and is skipped, which leaves oFormParam as
         ' Nothing. A missing button therefore counts as no match.

@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Base.DataReorg
                 {
                     oClientInfo.oErrors.bAdd(0,
                                              Dictionary.gsTranslate(oClientInfo,
-                                                                    "Fehler beim Öffnen der Transaktion"), "", wfEnumErrorTypes.wfFatalError, 0);
+                                                                    "Fehler beim Öffnen der Transaktion"), "", wfEnumErrorTypes.wfErrorTypeError, 0);
                     return rIsThere;
                 }
 
@@ -128,7 +128,7 @@ namespace dorrador.BusinessTasks.Base.DataReorg
                 {
                     oClientInfo.oErrors.bAdd(0,
                                              Dictionary.gsTranslate(oClientInfo,
-                                                                    "Fehler beim Öffnen der Transaktion"), "", wfEnumErrorTypes.wfFatalError, 0);
+                                                                    "Fehler beim Öffnen der Transaktion"), "", wfEnumErrorTypes.wfErrorTypeError, 0);
                     return rIsThere;
                 }
 

@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                 // If no order ID was passed, the order with the smallest OrderID is used, so the
                 // view still shows real data.
                 nOrderID = DataMethods.glGetDBValue(oClientInfo, "min(OrderID)", "tdSalesOrders", "",
-                                                    0, PublicEnums.wfEnumDataSources.wfSQLDB);
+                                                    0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             // Restricts the temp rows to this client's session. Rows written by other clients stay
@@ -188,7 +188,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                         // Values from the main position record are written after the position's
                         // own values, so they overwrite any field both sources provide.
                         rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderMainPos", "MainPositionID=" + nMainPosID, "",
-                                                           "", PublicEnums.wfEnumDataSources.wfSQLDB);
+                                                           "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (!rs.EOF)
                         {
                             foreach (Field oDVField in oDataView.rsData.Fields)

@@ -130,9 +130,9 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
             nCustomerID = ShoppingCartFunctions.glGetCustomerID(oClientInfo);
 
             sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrencyUnit", "tdCustomers", "CustomerID=" + nCustomerID,
-                                                 "", PublicEnums.wfEnumDataSources.wfSQLDB);
+                                                 "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             sCurrSign = DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + sCurrUnit.gs2Sql(),
-                                                 "", PublicEnums.wfEnumDataSources.wfSQLDB);
+                                                 "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!oDataView.rsData.EOF)
             {

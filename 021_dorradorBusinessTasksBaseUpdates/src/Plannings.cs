@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Resources
 					ref gsDBUpdate, ref gsErrDescr,
 					true, -1))
 				{
-					oClientInfo.oErrors.bAdd(0, gsErrDescr, "", wfEnumErrorTypes.ERR_BUTTON, 0);
+					oClientInfo.oErrors.bAdd(0, gsErrDescr, "", wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -56,7 +56,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Resources
 				if (XmlFunctions.gsGetXMLText(gsXmlNewValues, "txtPlanningDesc").bIsNullOrEmpty())
 				{
 					gsErrDescr = Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie eine Bezeichnung an.");
-					oClientInfo.oErrors.bAdd(0, gsErrDescr, "", wfEnumErrorTypes.ERR_BUTTON, 0);
+					oClientInfo.oErrors.bAdd(0, gsErrDescr, "", wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Resources
 						ref gsDBUpdate, ref gsErrDescr,
 						true, -1))
 					{
-						oClientInfo.oErrors.bAdd(0, gsErrDescr, "", wfEnumErrorTypes.ERR_BUTTON, 0);
+						oClientInfo.oErrors.bAdd(0, gsErrDescr, "", wfEnumErrorTypes.wfErrorTypeError, 0);
 						return false;
 					}
 

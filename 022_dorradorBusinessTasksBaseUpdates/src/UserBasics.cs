@@ -107,7 +107,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
                     {
                         // The rights administrator's initials are read from the system data
                         // source, not from the table-specific one.
-                        string sAdmin = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName='AdminUser'", "", PublicEnums.wfEnumDataSources.wfSystem);
+                        string sAdmin = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName='AdminUser'", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (sAdmin == sRecordID)
                         {
                             // Prüfung für wfData: Berechtigungsadministrator nicht deaktivierbar
@@ -148,7 +148,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
                         if (Extensions.bIsNullOrEmpty(sUserName))
                             sUserName = XmlFunctions.gsGetXMLText(oUpdate.sXmlNewValues, "txtUserName", "");
 
-                        if (!DataMethods.gbDBExists(oClientInfo, "UserInitials", "tsDatabaseUsers", "UserInitials=" + DataTools.gsStr2Sql(sRecordID), PublicEnums.wfEnumDataSources.wfSystem))
+                        if (!DataMethods.gbDBExists(oClientInfo, "UserInitials", "tsDatabaseUsers", "UserInitials=" + DataTools.gsStr2Sql(sRecordID), PublicEnums.wfEnumDataSources.wfDataSourceData))
                         {
                             sSql = "INSERT INTO tsDatabaseUsers(UserInitials,UserName,UserType) VALUES(" + DataTools.gsStr2Sql(sRecordID) + "," + DataTools.gsStr2Sql(sUserName) + ",0)";
                             if (DataMethods2.glDBExecute(oClientInfo, sSql) != 1)
@@ -158,11 +158,11 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
                         {
                             sSql = "UserName=" + DataTools.gsStr2Sql(sUserName) + ",UserType=0";
                             // The result of this update is not checked, unlike the insert above.
-                            DataMethods2.glDBUpdate(oClientInfo, "tsDatabaseUsers", sSql, "UserInitials=" + DataTools.gsStr2Sql(sRecordID), PublicEnums.wfEnumDataSources.wfSystem);
+                            DataMethods2.glDBUpdate(oClientInfo, "tsDatabaseUsers", sSql, "UserInitials=" + DataTools.gsStr2Sql(sRecordID), PublicEnums.wfEnumDataSources.wfDataSourceData);
                         }
 
                         // Gruppenmitgliedschaften updaten
-                        if (!DataMethods.gbDBExists(oClientInfo, "MemberName", "tsUserGroupMembers", "MemberName=" + DataTools.gsStr2Sql(sRecordID) + " AND UserGroup='AL001' AND MemberType=0", PublicEnums.wfEnumDataSources.wfSystem))
+                        if (!DataMethods.gbDBExists(oClientInfo, "MemberName", "tsUserGroupMembers", "MemberName=" + DataTools.gsStr2Sql(sRecordID) + " AND UserGroup='AL001' AND MemberType=0", PublicEnums.wfEnumDataSources.wfDataSourceData))
                         {
                             sSql = "" + " INSERT tsUserGroupMembers(UserGroup,MemberName,MemberType) " + " VALUES ('AL001'," + DataTools.gsStr2Sql(sRecordID) + ",0)";
                             DataMethods2.glDBExecute(oClientInfo, sSql);
@@ -214,7 +214,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
                     sUpdate = "INSERT INTO tsUsers(" + sFields + ") VALUES (" + sValues + ")";
                     // The new ID is set only after the tsUsers row exists, so a failed insert
                     // leaves sNewRecordID unset.
-                    if (DataMethods2.glDBExecute(oClientInfo, sUpdate, PublicEnums.wfEnumDataSources.wfTableSpecific) == 1)
+                    if (DataMethods2.glDBExecute(oClientInfo, sUpdate, PublicEnums.wfEnumDataSources.wfDataSourceData) == 1)
                     {
                         oUpdate.sNewRecordID = sInitials;
                     }
@@ -222,14 +222,14 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
                         return false;
                     // Benutzer anlegen
                     sUpdate = "INSERT INTO tsUserDatabases(UserID, DatabaseName) " + " VALUES(" + sInitials.gs2Sql() + ", " + oClientInfo.oClientProperties.sCurrentDatabase.gs2Sql() + ");";
-                    if (DataMethods2.glDBExecute(oClientInfo, sUpdate, PublicEnums.wfEnumDataSources.wfTableSpecific) != 1)
+                    if (DataMethods2.glDBExecute(oClientInfo, sUpdate, PublicEnums.wfEnumDataSources.wfDataSourceData) != 1)
                         return false;
                     // ... auch übers wfDorrador anlegen
                     sUserName = XmlFunctions.gsGetXMLText(oUpdate.sXmlNewValues, "txtUserDesc", "");
                     if (Extensions.bIsNullOrEmpty(sUserName))
                         sUserName = XmlFunctions.gsGetXMLText(oUpdate.sXmlNewValues, "txtUserName", "");
 
-                    if (!DataMethods.gbDBExists(oClientInfo, "UserInitials", "tsDatabaseUsers", "UserInitials=" + DataTools.gsStr2Sql(sInitials), PublicEnums.wfEnumDataSources.wfSystem))
+                    if (!DataMethods.gbDBExists(oClientInfo, "UserInitials", "tsDatabaseUsers", "UserInitials=" + DataTools.gsStr2Sql(sInitials), PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         sSql = "INSERT INTO tsDatabaseUsers(UserInitials,UserName,UserType) VALUES(" + DataTools.gsStr2Sql(sInitials) + "," + DataTools.gsStr2Sql(sUserName) + ",0)";
                         if (DataMethods2.glDBExecute(oClientInfo, sSql) != 1)
@@ -238,11 +238,11 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
                     else
                     {
                         sSql = "UserName=" + DataTools.gsStr2Sql(sUserName) + ",UserType=0";
-                        DataMethods2.glDBUpdate(oClientInfo, "tsDatabaseUsers", sSql, "UserInitials=" + DataTools.gsStr2Sql(sInitials), PublicEnums.wfEnumDataSources.wfSystem);
+                        DataMethods2.glDBUpdate(oClientInfo, "tsDatabaseUsers", sSql, "UserInitials=" + DataTools.gsStr2Sql(sInitials), PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
 
                     // Anlegen eines Standardgruppeneintrages
-                    if (!DataMethods.gbDBExists(oClientInfo, "MemberName", "tsUserGroupMembers", "MemberName=" + DataTools.gsStr2Sql(sInitials) + " AND UserGroup='AL001' AND MemberType=0", PublicEnums.wfEnumDataSources.wfSystem))
+                    if (!DataMethods.gbDBExists(oClientInfo, "MemberName", "tsUserGroupMembers", "MemberName=" + DataTools.gsStr2Sql(sInitials) + " AND UserGroup='AL001' AND MemberType=0", PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         sSql = "" + " INSERT tsUserGroupMembers(UserGroup,MemberName,MemberType) " + " VALUES ('AL001'," + DataTools.gsStr2Sql(sInitials) + ",0)";
                         DataMethods2.glDBExecute(oClientInfo, sSql);
@@ -299,7 +299,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
 
             // The candidate is also checked against group initials, because users and groups share
             // member names; the step stops after 999 attempts whether or not the name is free.
-            while (DataMethods.gbDBExists(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials like " + DataTools.gsStr2Sql(sSelect), PublicEnums.wfEnumDataSources.wfSystem) && !(i == 999))
+            while (DataMethods.gbDBExists(oClientInfo, "UserGroupInitials", "tsUserGroups", "UserGroupInitials like " + DataTools.gsStr2Sql(sSelect), PublicEnums.wfEnumDataSources.wfDataSourceData) && !(i == 999))
             {
                 i++;
 

@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
 
 
             bool bUserEditionsExists =
-                DataMethods.gbDBExists(oClientInfo, "UserName", "tsUserEditions", "UserName=" + Extensions.gs2Sql(sGPNR), PublicEnums.wfEnumDataSources.wfTableSpecific);
+                DataMethods.gbDBExists(oClientInfo, "UserName", "tsUserEditions", "UserName=" + Extensions.gs2Sql(sGPNR), PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             foreach (XmlNode xmlNode in xmlChildNodeList)
             {
@@ -130,7 +130,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
             {
                 if (Extensions.bIsNotNullOrEmpty(sUpdate))
                 {
-                    if (DataMethods2.glDBExecute(oClientInfo, sUpdate, PublicEnums.wfEnumDataSources.wfTableSpecific) != 1)
+                    if (DataMethods2.glDBExecute(oClientInfo, sUpdate, PublicEnums.wfEnumDataSources.wfDataSourceData) != 1)
                         return false;
                 }
             }

@@ -38,7 +38,7 @@ Public Class BusinessSearch
 
         'Daten der Seitenart ins Cache Lesen
         rs = DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", wfMySiteTypeTable, _
-            "SiteTypeID=" & lSiteTypeID, "", "", wfEnumDataSources.wfSourceCache)
+            "SiteTypeID=" & lSiteTypeID, "", "", wfEnumDataSources.wfDataSourceData)
         ' With no site type row, status 0 is read.
         If Not rs.EOF Then
             'Das Ziel der Dokumentstatus wird als Seiteninformation gespeichert
@@ -181,11 +181,11 @@ Public Class BusinessSearch
         End If
 
         'Id der Seitenart ermitteln
-        lSiteTypeID = DataMethods.glGetDBValue(oInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts", "LayoutID=" & lLayoutID, 0, wfEnumDataSources.wfSourceCache)
+        lSiteTypeID = DataMethods.glGetDBValue(oInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts", "LayoutID=" & lLayoutID, 0, wfEnumDataSources.wfDataSourceData)
 
         'Daten der Seitenart ins Cache Lesen
         rs = DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", wfMySiteTypeTable, _
-            "SiteTypeID=" & lSiteTypeID, "", "", wfEnumDataSources.wfSourceCache)
+            "SiteTypeID=" & lSiteTypeID, "", "", wfEnumDataSources.wfDataSourceData)
 
         'Das Object mit dem Recordset initialisieren
         If Not DynamicObjectTools.gbInit(oParams, rs) Then
@@ -386,7 +386,7 @@ Public Class BusinessSearch
                                 End If
 
                                 oTempParams.Prop("OrderIndex") = oXMLNode.selectSingleNode("OrderIndex").text
-                                oTempParams.Prop("DetailTable") = DataMethods.gsGetDBValue(oInfo.oClientInfo, "DetailTable", "tdCMSContentTypeClasses", "ContentTypeClassID=" & oXMLNode.selectSingleNode("ContentTypeClassID").text, "", wfEnumDataSources.wfSourceCache)
+                                oTempParams.Prop("DetailTable") = DataMethods.gsGetDBValue(oInfo.oClientInfo, "DetailTable", "tdCMSContentTypeClasses", "ContentTypeClassID=" & oXMLNode.selectSingleNode("ContentTypeClassID").text, "", wfEnumDataSources.wfDataSourceData)
                                 oCollection.Add(oTempParams, "", -1, -1)
 
                             End If
@@ -620,7 +620,7 @@ Public Class BusinessSearch
                         "DefinitionID=" & oDefinition.sProp("DefinitionID", ""), _
                         String.Empty, _
                         String.Empty, _
-                        wfEnumDataSources.wfSourceCache)
+                        wfEnumDataSources.wfDataSourceData)
 
 
                 ' A DefinitionID without a row ends all definition searches with False, and
@@ -831,7 +831,7 @@ Public Class BusinessSearch
                 lCurrentIndex = 0
 
                 'Clause erzeugen
-                sAction = DataMethods.gsGetDBValueCache(oInfo.oClientInfo, "ContentTypeClassDesc", "tdCMSContentTypeClasses", "ContentTypeClassID=" & oDefinition.sProp("ContentTypeClassID", ""), "", wfEnumDataSources.wfSourceCache)
+                sAction = DataMethods.gsGetDBValueCache(oInfo.oClientInfo, "ContentTypeClassDesc", "tdCMSContentTypeClasses", "ContentTypeClassID=" & oDefinition.sProp("ContentTypeClassID", ""), "", wfEnumDataSources.wfDataSourceData)
                 ' sAction holds the content type description, which is stored as the category of
                 ' these hits.
                 sDescriptionFields = msGetContentTypeClassDescriptionFields(oDefinition.lProp("ContentTypeClassID", 0))
@@ -959,7 +959,7 @@ Public Class BusinessSearch
                             If Not String.IsNullOrEmpty(sSiteClause) Then
 
                                 If Not DataMethods.gbDBExists(oInfo.oClientInfo, "SiteID", "tdCMSSites", _
-                                sSiteClause & " AND SiteID=" & lSiteID, wfEnumDataSources.wfSourceCache) Then
+                                sSiteClause & " AND SiteID=" & lSiteID, wfEnumDataSources.wfDataSourceData) Then
                                     'Dann diese Site nicht berücksichtigen
                                     lSiteID = 0
                                 End If
@@ -972,7 +972,7 @@ Public Class BusinessSearch
                             If Not String.IsNullOrEmpty(sSiteGroupClause) Then
 
                                 If Not DataMethods.gbDBExists(oInfo.oClientInfo, "SiteGroupID", "tdCMSSiteGroups", _
-                                sSiteGroupClause & " AND SiteGroupID=" & lSiteGroupID, wfEnumDataSources.wfSourceCache) Then
+                                sSiteGroupClause & " AND SiteGroupID=" & lSiteGroupID, wfEnumDataSources.wfDataSourceData) Then
                                     'Dann diese Site nicht berücksichtigen
                                     lSiteGroupID = 0
                                 End If
@@ -1171,7 +1171,7 @@ Public Class BusinessSearch
                     sSearchClause = DataTools.gsClauseAnd(sSearchClause, oDefinition.sProp("SearchClause", ""))
 
                     'Recordset auslesen
-                    rs = DataMethods.grsGetDBRecordset(oInfo.oClientInfo, StringFunctions.Replace(sDescriptionFields, ";", ",", True) & ",SiteGroupID,0 AS SiteID", "tdCMSSiteGroups", sSearchClause, String.Empty, "", wfEnumDataSources.wfSourceCache)
+                    rs = DataMethods.grsGetDBRecordset(oInfo.oClientInfo, StringFunctions.Replace(sDescriptionFields, ";", ",", True) & ",SiteGroupID,0 AS SiteID", "tdCMSSiteGroups", sSearchClause, String.Empty, "", wfEnumDataSources.wfDataSourceData)
 
                     'Das Recordset Objekt mit Suchinformationen abarbeiten
                     While Not rs.EOF
@@ -1230,7 +1230,7 @@ Public Class BusinessSearch
                     sSearchClause = DataTools.gsClauseAnd(sSearchClause, oDefinition.sProp("SearchClause", ""))
 
                     'Recordset auslesen
-                    rs = DataMethods.grsGetDBRecordset(oInfo.oClientInfo, StringFunctions.Replace(sDescriptionFields, ";", ",", True) & ",tdCMSSites.SiteID,tdCMSSiteGroupSites.SiteGroupID", "tdCMSSites LEFT JOIN tdCMSSiteGroupSites ON tdCMSSiteGroupSites.SiteID=tdCMSSites.SiteID", sSearchClause, String.Empty, "", wfEnumDataSources.wfSourceCache)
+                    rs = DataMethods.grsGetDBRecordset(oInfo.oClientInfo, StringFunctions.Replace(sDescriptionFields, ";", ",", True) & ",tdCMSSites.SiteID,tdCMSSiteGroupSites.SiteGroupID", "tdCMSSites LEFT JOIN tdCMSSiteGroupSites ON tdCMSSiteGroupSites.SiteID=tdCMSSites.SiteID", sSearchClause, String.Empty, "", wfEnumDataSources.wfDataSourceData)
 
                     'Das Recordset Objekt mit Suchinformationen abarbeiten
                     While Not rs.EOF
@@ -1722,7 +1722,7 @@ Public Class BusinessSearch
             'Alle Statuswerte ermitteln
             frs = DataMethods.gfrsGetFastRecordset(oInfo.oClientInfo, "StatusID,StatusValue,StatusField,RelatedStatusID", _
                                                    "tdCMSBusinessSearchDefinitionStatus", "DefinitionID=" & lDefinition, _
-                                                   "", "", wfEnumDataSources.wfSourceCache)
+                                                   "", "", wfEnumDataSources.wfDataSourceData)
 
             While Not frs.EOF
 
@@ -1797,7 +1797,7 @@ Public Class BusinessSearch
                         "ContentID=" & lContentID _
                         & " AND SiteGroupID NOT IN (SELECT CMSGroupID FROM tdWorkplacePages)", _
                         0, _
-                        wfEnumDataSources.wfSourceCache)
+                        wfEnumDataSources.wfDataSourceData)
 
         If lSiteGroupID = 0 Then
             'Site ermitteln
@@ -1807,7 +1807,7 @@ Public Class BusinessSearch
                             "ContentID=" & lContentID _
                             & " AND SiteID NOT IN (SELECT CMSSiteID FROM tdWorkplacePageUsers)", _
                             0, _
-                            wfEnumDataSources.wfSourceCache)
+                            wfEnumDataSources.wfDataSourceData)
 
             If lSiteID <> 0 Then
                 'SitegroupID ermitteln
@@ -1816,7 +1816,7 @@ Public Class BusinessSearch
                                 "tdCMSSiteGroupSites", _
                                 "SiteID=" & lSiteID, _
                                 0, _
-                                wfEnumDataSources.wfSourceCache)
+                                wfEnumDataSources.wfDataSourceData)
 
             End If
         Else

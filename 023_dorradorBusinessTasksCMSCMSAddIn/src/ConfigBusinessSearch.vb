@@ -59,7 +59,7 @@ Public Class ConfigBusinessSearch
 				sResult &= "<Pages>" & "</Pages>"
 				sResult &= "</RECORD>"
 			Else
-				oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", wfMySiteTypeTable, "SiteTypeID=" & lSiteTypeID, "", "", PublicEnums.wfEnumDataSources.wfDefault)
+				oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", wfMySiteTypeTable, "SiteTypeID=" & lSiteTypeID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 				If Not oRs.EOF Then
 					sSearchDefinitions = oRs.Fields("SearchDefinitions").sValue

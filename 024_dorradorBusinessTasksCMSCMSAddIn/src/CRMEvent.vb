@@ -47,9 +47,9 @@ Public Class CRMEvent
         lSiteTypeID = -1
 
         lLayoutID = DataTypeFunctions.glCInt(CType(oInfo.colFormParameter("FormSiteTypeClass" & CStr(wfMySiteTypeClassID)), ASPCMSParameter).sFirstValue)
-        lSiteTypeID = DataMethods.glGetDBValue(oInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts", "LayoutID=" & DataTypeFunctions.gsCStr(lLayoutID), 0, PublicEnums.wfEnumDataSources.wfDataSourceSQL)
+        lSiteTypeID = DataMethods.glGetDBValue(oInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts", "LayoutID=" & DataTypeFunctions.gsCStr(lLayoutID), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 
-        Dim rsMain As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", "tdCMSSiteTypeCRMEvents", "SiteTypeID=" & lSiteTypeID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceSQL)
+        Dim rsMain As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", "tdCMSSiteTypeCRMEvents", "SiteTypeID=" & lSiteTypeID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         If Not rsMain.EOF Then
             lCreateStatusID = rsMain("AddressStatusID").lValue
@@ -70,7 +70,7 @@ Public Class CRMEvent
             Else
 
                 lAccountSubID = CInt(oInfo.oCMSInfos.lProp("AccountSubID", 0))
-                lAddressID = DataMethods.glGetDBValue(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID, 0, PublicEnums.wfEnumDataSources.wfDataSourceSQL)
+                lAddressID = DataMethods.glGetDBValue(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             End If
         Else
@@ -111,7 +111,7 @@ Public Class CRMEvent
                 For Each parameter As ASPCMSParameter In oInfo.colFormParameter
                     If StringFunctions.Left(parameter.sKey, StringFunctions.Len("chkContact")) = "chkContact" Then
                         lAccountSubID = DataTypeFunctions.glCInt(StringFunctions.Mid(parameter.sKey, 11))
-                        lAddressID = DataMethods.glGetDBValue(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID, 0, PublicEnums.wfEnumDataSources.wfDataSourceSQL)
+                        lAddressID = DataMethods.glGetDBValue(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                         If lAccountSubID <> 0 Then
                             If gbAddCRMEventParticipant(oInfo, lSiteTypeID, lAddressID, lAccountSubID, lEventID) = False Then
@@ -146,7 +146,7 @@ Public Class CRMEvent
                 For Each parameter As ASPCMSParameter In oInfo.colFormParameter
                     If StringFunctions.Left(parameter.sKey, StringFunctions.Len("chkContact")) = "chkContact" Then
                         lAccountSubID = DataTypeFunctions.glCInt(StringFunctions.Mid(parameter.sKey, 11))
-                        lAddressID = DataMethods.glGetDBValue(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID, 0, PublicEnums.wfEnumDataSources.wfDataSourceSQL)
+                        lAddressID = DataMethods.glGetDBValue(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                         If lAccountSubID <> 0 Then
                             If gbRemoveCRMEventParticipant(oInfo, lSiteTypeID, lAddressID, lAccountSubID, lEventID) = False Then
@@ -180,7 +180,7 @@ Public Class CRMEvent
         sFilter = StringFunctions.Replace(sFilter, "$02", lAddressID, True)
         sFilter = StringFunctions.Replace(sFilter, "$03", lContactID, True)
 
-        If DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdCRMEventParticipants", sFilter, PublicEnums.wfEnumDataSources.wfDataSourceSQL) Then Return True
+        If DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdCRMEventParticipants", sFilter, PublicEnums.wfEnumDataSources.wfDataSourceData) Then Return True
 
 
         Try
@@ -208,7 +208,7 @@ Public Class CRMEvent
             lMailSiteID = 0
             lMailSiteGroupID = 0
 
-            Dim rsMain As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", "tdCMSSiteTypeCRMEvents", "SiteTypeID=" & lSiteTypeID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceSQL)
+            Dim rsMain As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", "tdCMSSiteTypeCRMEvents", "SiteTypeID=" & lSiteTypeID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             If Not rsMain.EOF Then
                 sCCAddresses = rsMain.Fields("MailTargetCC").sValue
@@ -235,17 +235,17 @@ Public Class CRMEvent
                 lSaveGroupID = oInfo.lGroupID
 
                 If lContactID <> 0 Then
-                    sTargetEMail = DataMethods.gsGetDBValue(oInfo.oClientInfo, "EMail", "tdContacts", "ContactID=" & lContactID, "", PublicEnums.wfEnumDataSources.wfDataSourceSQL)
+                    sTargetEMail = DataMethods.gsGetDBValue(oInfo.oClientInfo, "EMail", "tdContacts", "ContactID=" & lContactID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
                 End If
 
                 If String.IsNullOrEmpty(sTargetEMail) Then
-                    sTargetEMail = DataMethods.gsGetDBValue(oInfo.oClientInfo, "EMail", "tdAddresses", "AddressID=" & lAddressID, "", PublicEnums.wfEnumDataSources.wfDataSourceSQL)
+                    sTargetEMail = DataMethods.gsGetDBValue(oInfo.oClientInfo, "EMail", "tdAddresses", "AddressID=" & lAddressID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
                 End If
 
                 ' Verarbeitung Betreff
                 sSubjectText = ASPCMSFunctions.gsTranslatePortal(oInfo, sSubjectText, lSiteTypeID, ASPCMSInfo.wfEnumTranslationCategory.wfiLayout_Email)
 
-                Dim rs As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "CRMEventName,CRMEventCity,CRMEventDate,CRMEventManager,CRMEventDateTo", "tdCRMEvents", "CRMEventID=" & lEventID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceSQL)
+                Dim rs As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "CRMEventName,CRMEventCity,CRMEventDate,CRMEventManager,CRMEventDateTo", "tdCRMEvents", "CRMEventID=" & lEventID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
                 Dim oField As Sys.Data.Field
 
                 If Not rs.EOF Then

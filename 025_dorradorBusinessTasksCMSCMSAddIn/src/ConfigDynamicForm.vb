@@ -87,7 +87,7 @@ Public Class ConfigDynamicForm
 
             Else
 
-                oRS = grsGetDBRecordset(oClientInfo, "*", "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceMain)
+                oRS = grsGetDBRecordset(oClientInfo, "*", "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                 ' The list columns are emptied or removed from the recordset before serializing,
                 ' so their text is not part of the record XML. The stored fragments are spliced in
@@ -261,7 +261,7 @@ Public Class ConfigDynamicForm
 
         Try
 
-            oRS = grsGetDBRecordset(oClientInfo, "*", "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceMain)
+            oRS = grsGetDBRecordset(oClientInfo, "*", "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             ' With no row, every value stays zero or empty, so a new page type still gets the full
             ' element set.
             If oRS.EOF = False Then

@@ -43,7 +43,7 @@ Public Class DynamicForm
 
         oInfo = CType(oCMSInfo, ASPCMSInfo)
         sXMLParams = oInfo.sTransferHTML
-        rsConfig = grsGetDBRecordset(oInfo.oClientInfo, , "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID, , , wfEnumDataSources.wfCurrentProject)
+        rsConfig = grsGetDBRecordset(oInfo.oClientInfo, , "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID, , , wfEnumDataSources.wfDataSourceData)
 
         If rsConfig.EOF = True Then
             'nix
@@ -75,7 +75,7 @@ Public Class DynamicForm
                 If Not String.IsNullOrEmpty(sCurrentRecordID) Then
                     ' Dynamische Formularfelder abfüllen
                     sSQL = msGetPKClause(oInfo, sPKField, sTableName, sCurrentRecordID, sErr)
-                    rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, sSQL, , , wfEnumDataSources.wfCurrentProject)
+                    rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, sSQL, , , wfEnumDataSources.wfDataSourceData)
                     If rsTemp.EOF = False Then
                         For Each oField In rsTemp.Fields
                             oInfo.oCMSInfos.Prop("TempDynForm_" & oField.Name) = oField.sValue
@@ -86,7 +86,7 @@ Public Class DynamicForm
                 Else
                     If Not String.IsNullOrEmpty(sTableName) Then
                         'Initial leer
-                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "0=1", , , wfEnumDataSources.wfCurrentProject)
+                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "0=1", , , wfEnumDataSources.wfDataSourceData)
                         For Each oField In rsTemp.Fields
                             oInfo.oCMSInfos.Prop("TempDynForm_" & oField.Name) = String.Empty
                             oInfo.oCMSInfos.Prop("TempDynForm_" & lSiteTypeID & "_" & oField.Name) = String.Empty
@@ -203,7 +203,7 @@ Err_Handler:
             End If
             oParam = Nothing
 
-            lConfLayoutID = glGetDBValue(oInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts", "LayoutID=" & lSiteTypeClassID, , wfEnumDataSources.wfCurrentProject)
+            lConfLayoutID = glGetDBValue(oInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts", "LayoutID=" & lSiteTypeClassID, , wfEnumDataSources.wfDataSourceData)
             If bAfter = True Then
                 gbInitSiteType(oCMSInfo, lConfLayoutID)
                 Return True
@@ -214,7 +214,7 @@ Err_Handler:
             oInfo.lCurrentSiteTypeID = lConfLayoutID
 
             'Konfiguration des Seitentypen abrufen
-            rsConfig = grsGetDBRecordset(oInfo.oClientInfo, , "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lConfLayoutID, , , wfEnumDataSources.wfCurrentProject)
+            rsConfig = grsGetDBRecordset(oInfo.oClientInfo, , "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lConfLayoutID, , , wfEnumDataSources.wfDataSourceData)
             If rsConfig.EOF = True Then
                 'Keine Konfiguration vorhanden
                 Return True
@@ -300,7 +300,7 @@ Err_Handler:
                     'Standardweg
                     sPkClause = msGetPKClause(oInfo, sPKField, sTableName, sCurrentRecordID, sErrText)
                 End If
-                rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, sPkClause, , , wfEnumDataSources.wfCurrentProject)
+                rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, sPkClause, , , wfEnumDataSources.wfDataSourceData)
                 ' Dynamische Formularfelder abfüllen
                 If rsTemp.EOF = False Then
                     For Each oField In rsTemp.Fields
@@ -317,7 +317,7 @@ Err_Handler:
                 Else
                     If Not String.IsNullOrEmpty(sTableName) Then
                         'Initial leer
-                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "0=1", , , wfEnumDataSources.wfCurrentProject)
+                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "0=1", , , wfEnumDataSources.wfDataSourceData)
                         For Each oField In rsTemp.Fields
                             If sPKField = oField.Name Then
                                 gbStatusSetValue(oInfo, lPKStatusID, "")
@@ -343,7 +343,7 @@ Err_Handler:
             End If
 
             ' Checkboxen immer abladen
-            oFastRs = gfrsGetFastRecordset(oInfo.oClientInfo, "NameIndividual", "tdCMSContents c INNER JOIN tdCMSContentTypes t ON c.ContentTypeID = t.ContentTypeID INNER JOIN tdCMSContentTypeSiteTypes st ON st.ContentTypeID = c.ContentTypeID INNER JOIN tdCMSCheckboxs ck ON ck.ContentID = c.ContentID", "t.ContentTypeClassID=11 AND st.SiteTypeID=" & gsCStr(lConfLayoutID), , , wfEnumDataSources.wfCurrentProject)
+            oFastRs = gfrsGetFastRecordset(oInfo.oClientInfo, "NameIndividual", "tdCMSContents c INNER JOIN tdCMSContentTypes t ON c.ContentTypeID = t.ContentTypeID INNER JOIN tdCMSContentTypeSiteTypes st ON st.ContentTypeID = c.ContentTypeID INNER JOIN tdCMSCheckboxs ck ON ck.ContentID = c.ContentID", "t.ContentTypeClassID=11 AND st.SiteTypeID=" & gsCStr(lConfLayoutID), , , wfEnumDataSources.wfDataSourceData)
             While oFastRs.EOF = False
                 If Left(oFastRs.Fields(0).sValue, 8) = "DynForm_" Then
                     If oChangeDO.bPropExists(Mid(oFastRs.Fields(0).sValue, Len("DynForm_") + 1)) = False Then
@@ -358,7 +358,7 @@ Err_Handler:
                 'Leere Auswahl - Eingaben zurücksetzen
                 If Not String.IsNullOrEmpty(sTableName) Then
                     'Initial leer
-                    rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "0=1", , , wfEnumDataSources.wfCurrentProject)
+                    rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "0=1", , , wfEnumDataSources.wfDataSourceData)
                     For Each oField In rsTemp.Fields
                         If sPKField = oField.Name Then
                             gbStatusSetValue(oInfo, lPKStatusID, "")
@@ -524,7 +524,7 @@ Err_Handler:
                                 sTempChangedField = oInfo.oCMSInfos.sProp(oCurrentNode.selectSingleNode("Field").text)
                                 oInfo.oClientInfo.oSessionCache.gbSetValue("DataView", "Info", sValue2, sTempChangedField)
                                 oInfo.oCMSInfos.Prop(sValue2) = sTempChangedField
-                                oCartRs = gfrsGetFastRecordset(oInfo.oClientInfo, "DISTINCT CartStatusID", "tdCMSSiteTypeShoppingCartSubmit", , , , wfEnumDataSources.wfCurrentProject)
+                                oCartRs = gfrsGetFastRecordset(oInfo.oClientInfo, "DISTINCT CartStatusID", "tdCMSSiteTypeShoppingCartSubmit", , , , wfEnumDataSources.wfDataSourceData)
                                 While oCartRs.EOF = False
                                     CMSShoppingCart.ShoppingCartFunctions.gbRefreshShoppingCart(oInfo.oClientInfo, glStatusGetValue(oInfo, oCartRs.Fields(0).lValue))
                                     oCartRs.MoveNext()
@@ -563,14 +563,14 @@ Err_Handler:
                         End If
 
                         'Insert
-                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "1=2", , , wfEnumDataSources.wfCurrentProject)
+                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "1=2", , , wfEnumDataSources.wfDataSourceData)
                         gbBuildInsertExpression(oInfo.oClientInfo, oChangeDO, rsTemp, , sFieldList, sResultText)
                         sTargetSQL = "INSERT " & sTableName & "(" & sFieldList & ") VALUES (" & sResultText & ")"
                         glDBExecute(oInfo.oClientInfo, sTargetSQL)
                     Else
                         'Datensatz updaten
                         sPkClause = msGetPKClause(oInfo, sPKField, sTableName, sCurrentDynFormStatus, sErrText)
-                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, sPkClause, , , wfEnumDataSources.wfCurrentProject)
+                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, sPkClause, , , wfEnumDataSources.wfDataSourceData)
                         gbBuildUpdateExpression(oInfo.oClientInfo, oChangeDO, rsTemp, sCurrentDynFormStatus, sResultText)
                         If Not String.IsNullOrEmpty(sResultText) Then
                             glDBUpdate(oInfo.oClientInfo, sTableName, sResultText, sPkClause)
@@ -602,7 +602,7 @@ Err_Handler:
                 'Rücksetzen, falls Auswertung in Datenbank gespeichert
                 If bClearAfterSubmit = True Then
                     If sTableName.Length > 0 Then
-                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "0=1", , , wfEnumDataSources.wfCurrentProject)
+                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "0=1", , , wfEnumDataSources.wfDataSourceData)
                         ' Dynamische Datenfeld-Properties entfernen
                         For Each oField In rsTemp.Fields
                             oInfo.oCMSInfos.gbRemoveProperty("TempDynForm_" & oField.Name)
@@ -685,7 +685,7 @@ Err_Handler:
         Dim oField As Field = Nothing
         Dim sFirstPart As String = String.Empty
 
-        oRs = grsGetDBRecordset(oInfo.oClientInfo, sPKField, sTableName, "1=2", , , wfEnumDataSources.wfCurrentProject)
+        oRs = grsGetDBRecordset(oInfo.oClientInfo, sPKField, sTableName, "1=2", , , wfEnumDataSources.wfDataSourceData)
         oField = CType(oRs.Fields(sPKField), Field)
         If oField Is Nothing Then
             sErrText = "Konfiguration falsch - PKField ungültig"

@@ -347,7 +347,7 @@ Public Class Login
                     Dim sTable As String
                     Dim sDBIndexField As String
                     sTable = gsGetEntityTable(oInfo.oClientInfo, gsGetEntityName(oInfo.oClientInfo, lAccountType))
-                    sDBIndexField = gsGetDBValue(oInfo.oClientInfo, "DBIndexField", "tsEntities", "EntityID=" & gsCStr(lAccountType), String.Empty, wfEnumDataSources.wfSystemData)
+                    sDBIndexField = gsGetDBValue(oInfo.oClientInfo, "DBIndexField", "tsEntities", "EntityID=" & gsCStr(lAccountType), String.Empty, wfEnumDataSources.wfDataSourceData)
                     lAddressID = glGetDBValue(oInfo.oClientInfo, "AddressID", sTable, sDBIndexField & "=" & gsCStr(lAccountID))
                     sEmail = gsGetDBValue(oInfo.oClientInfo, "EMail", "tdAddresses", "AddressID=" & gsCStr(lAddressID))
                 End If
@@ -395,7 +395,7 @@ Public Class Login
                 Dim sTable As String
                 Dim sDBIndexField As String
                 sTable = gsGetEntityTable(oInfo.oClientInfo, gsGetEntityName(oInfo.oClientInfo, lAccountType))
-                sDBIndexField = gsGetDBValue(oInfo.oClientInfo, "DBIndexField", "tsEntities", "EntityID=" & gsCStr(lAccountType), String.Empty, wfEnumDataSources.wfSystemData)
+                sDBIndexField = gsGetDBValue(oInfo.oClientInfo, "DBIndexField", "tsEntities", "EntityID=" & gsCStr(lAccountType), String.Empty, wfEnumDataSources.wfDataSourceData)
                 lAddressID = glGetDBValue(oInfo.oClientInfo, "AddressID", sTable, sDBIndexField & "=" & gsCStr(lAccountID))
                 glDBUpdate(oInfo.oClientInfo, "tdAddresses", "CMSEntry=0", "AddressID=" & lAddressID)
                 glDBUpdate(oInfo.oClientInfo, "tdAddresses", "NoNewsletters=-1", "AddressID=" & lAddressID)
@@ -513,7 +513,7 @@ Err_gbRunAction:
             '1a. versuchen als User Name aufzufassen PORTAL
             If oInfo.oCMSInfos.lProp("AccountID", 0) = 0 Then
 
-                oRstUsers = grsGetDBRecordset(oInfo.oClientInfo, "tsUsers.UserInitials", "tsUsers Inner join tsUserDatabases on tsUsers.UserInitials = tsUserDatabases.UserID", "DatabaseName=" & gsStr2Sql(oInfo.oClientInfo.oClientProperties.sCurrentDatabase) & " and UserName = " & gsStr2Sql(sAccount), "", "", wfEnumDataSources.wfBaseXData)
+                oRstUsers = grsGetDBRecordset(oInfo.oClientInfo, "tsUsers.UserInitials", "tsUsers Inner join tsUserDatabases on tsUsers.UserInitials = tsUserDatabases.UserID", "DatabaseName=" & gsStr2Sql(oInfo.oClientInfo.oClientProperties.sCurrentDatabase) & " and UserName = " & gsStr2Sql(sAccount), "", "", wfEnumDataSources.wfDataSourceData)
                 While Not oRstUsers.EOF
 
 
@@ -928,7 +928,7 @@ Err_gbRunAction:
             '1a. versuchen als User Name aufzufassen PORTAL
             If oInfo.oCMSInfos.lProp("AccountID", 0) = 0 Then
 
-                oRstUsers = grsGetDBRecordset(oInfo.oClientInfo, "tsUsers.UserInitials", "tsUsers Inner join tsUserDatabases on tsUsers.UserInitials = tsUserDatabases.UserID", "DatabaseName=" & gsStr2Sql(oInfo.oClientInfo.oClientProperties.sCurrentDatabase) & " and UserName = " & gsStr2Sql(sAccount), "", "", wfEnumDataSources.wfBaseXData)
+                oRstUsers = grsGetDBRecordset(oInfo.oClientInfo, "tsUsers.UserInitials", "tsUsers Inner join tsUserDatabases on tsUsers.UserInitials = tsUserDatabases.UserID", "DatabaseName=" & gsStr2Sql(oInfo.oClientInfo.oClientProperties.sCurrentDatabase) & " and UserName = " & gsStr2Sql(sAccount), "", "", wfEnumDataSources.wfDataSourceData)
                 While Not oRstUsers.EOF
 
 
@@ -1131,7 +1131,7 @@ Err_gbRunAction:
             oInfo.oCMSInfos.Prop("Login_Name2") = sName2
             oInfo.oCMSInfos.Prop("AccountType") = lAccountType
             oInfo.oCMSInfos.Prop("Login_UserName") = sUserAccount
-            sClientID = gsGetDBValue(oInfo.oClientInfo, "ClientID", "tsClients", "(CMSUsed=-1 OR CMSUsed=2) and UserInitials=" & gsStr2Sql(sUserAccount), "", wfEnumDataSources.wfBaseXData)
+            sClientID = gsGetDBValue(oInfo.oClientInfo, "ClientID", "tsClients", "(CMSUsed=-1 OR CMSUsed=2) and UserInitials=" & gsStr2Sql(sUserAccount), "", wfEnumDataSources.wfDataSourceData)
             'Update Demo user:
             If sClientID = String.Empty Then
                 If oInfo.oClientInfo.oClientProperties.sCurrentUser = sUserAccount Then
@@ -1141,15 +1141,15 @@ Err_gbRunAction:
                 End If
                 If oInfo.oCMSInfos.sProp("Login_ClientID", "").Length = 0 Then
                     Dim oRst As Recordset
-                    oRst = grsGetDBRecordset(oInfo.oClientInfo, "ClientID", "tsClients", "UserInitials=" & gsStr2Sql(sUserAccount), "", "FirstAccess", wfEnumDataSources.wfBaseXData)
+                    oRst = grsGetDBRecordset(oInfo.oClientInfo, "ClientID", "tsClients", "UserInitials=" & gsStr2Sql(sUserAccount), "", "FirstAccess", wfEnumDataSources.wfDataSourceData)
                     If Not oRst.EOF Then
                         sClientID = oRst(0).sValue
                     End If
                     oRst.Close()
                     oInfo.oCMSInfos.Prop("Login_ClientID") = sClientID
-                    glDBUpdate(oInfo.oClientInfo, "tsClients", "CMSUsed=2", "ClientID=" & gsStr2Sql(oInfo.oCMSInfos.sProp("Login_ClientID", "")), wfEnumDataSources.wfBaseXData)
+                    glDBUpdate(oInfo.oClientInfo, "tsClients", "CMSUsed=2", "ClientID=" & gsStr2Sql(oInfo.oCMSInfos.sProp("Login_ClientID", "")), wfEnumDataSources.wfDataSourceData)
                 Else
-                    glDBUpdate(oInfo.oClientInfo, "tsClients", "CMSUsed=-1", "ClientID=" & gsStr2Sql(oInfo.oCMSInfos.sProp("Login_ClientID", "")), wfEnumDataSources.wfBaseXData)
+                    glDBUpdate(oInfo.oClientInfo, "tsClients", "CMSUsed=-1", "ClientID=" & gsStr2Sql(oInfo.oCMSInfos.sProp("Login_ClientID", "")), wfEnumDataSources.wfDataSourceData)
                 End If
 
             Else
@@ -1334,18 +1334,18 @@ Err_gbRunAction:
 
         If oInfo.oCMSInfos.sProp("Login_ClientID", "") <> "" Then
 
-            lLoginSaveState = glGetDBValue(oInfo.oClientInfo, "CMSUsed", "tsClients", "ClientID=" & gsStr2Sql(oInfo.oCMSInfos.sProp("Login_ClientID", "")), 0, wfEnumDataSources.wfBaseXData)
+            lLoginSaveState = glGetDBValue(oInfo.oClientInfo, "CMSUsed", "tsClients", "ClientID=" & gsStr2Sql(oInfo.oCMSInfos.sProp("Login_ClientID", "")), 0, wfEnumDataSources.wfDataSourceData)
             If oInfo.oClientInfo.sClientID <> oInfo.oCMSInfos.sProp("Login_ClientID", "") Then
                 Select Case lLoginSaveState
                     Case wfEnumLoginSaveState.wfLoginSaveStateUsed
-                        glDBUpdate(oInfo.oClientInfo, "tsClients", "CMSUsed=0", "ClientID=" & gsStr2Sql(oInfo.oCMSInfos.sProp("Login_ClientID", "")), wfEnumDataSources.wfBaseXData)
+                        glDBUpdate(oInfo.oClientInfo, "tsClients", "CMSUsed=0", "ClientID=" & gsStr2Sql(oInfo.oCMSInfos.sProp("Login_ClientID", "")), wfEnumDataSources.wfDataSourceData)
                     Case wfEnumLoginSaveState.wfLoginSaveStateUsedLogin
                         ClientLogin.gbLogoff(oInfo.oCMSInfos.sProp("Login_ClientID", ""), oInfo.oClientInfo.sAppName)
                 End Select
             Else
                 Select Case lLoginSaveState
                     Case wfEnumLoginSaveState.wfLoginSaveStateUsedLogin
-                        glDBUpdate(oInfo.oClientInfo, "tsClients", "CMSUsed=0", "ClientID=" & gsStr2Sql(oInfo.oCMSInfos.sProp("Login_ClientID", "")), wfEnumDataSources.wfBaseXData)
+                        glDBUpdate(oInfo.oClientInfo, "tsClients", "CMSUsed=0", "ClientID=" & gsStr2Sql(oInfo.oCMSInfos.sProp("Login_ClientID", "")), wfEnumDataSources.wfDataSourceData)
                 End Select
 
             End If

@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInNewsletter
                     oObj.set_Prop("CMSInfo", oInfo);
                     if (!(SysEvents.gbRaiseAfterEventObject(oInfo.oClientInfo, "CMSAddin", "Newsletter", "", oObj, ref sErrors)))
                     {
-                        oInfo.oClientInfo.oErrors.bAdd(0, sErrors, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.ERR_EXEC, 0);
+                        oInfo.oClientInfo.oErrors.bAdd(0, sErrors, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         oInfo.oClientInfo.LogSysEvent("CMS Fehler gbRaiseAfterEventObject wfCMSAddInNewsletter.gbRunAction:" + sErrors);
                     }
                     else
@@ -180,7 +180,7 @@ namespace dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInNewsletter
                 oObj.set_Prop("ContactID", lContactID);
                 if (!(SysEvents.gbRaiseAfterEventObject(oInfo.oClientInfo, "CMSAddin", "NewsletterDelete", "", oObj, ref sErrors)))
                 {
-                    oInfo.oClientInfo.oErrors.bAdd(0, sErrors, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.ERR_EXEC, 0);
+                    oInfo.oClientInfo.oErrors.bAdd(0, sErrors, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     oInfo.oClientInfo.LogSysEvent("CMS Fehler gbRaiseAfterEventObject wfCMSAddInNewsletter.Delete:" + sErrors);
                     return false;
                 }

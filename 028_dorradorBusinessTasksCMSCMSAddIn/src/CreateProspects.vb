@@ -212,9 +212,9 @@ L0:
             sFieldParameter = Nothing
 
             ' *** Get Site Configuration ***
-            lSiteTypeID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts", "LayoutID=" & lReactionStatusID, 0, wfEnumDataSources.DataSourceServer)
+            lSiteTypeID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts", "LayoutID=" & lReactionStatusID, 0, wfEnumDataSources.wfDataSourceData)
 
-            oSiteConfig = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", "tdCMSSiteTypeCreateProspects", "SiteTypeID=" & lSiteTypeID, "", "", wfEnumDataSources.DataSourceServer)
+            oSiteConfig = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", "tdCMSSiteTypeCreateProspects", "SiteTypeID=" & lSiteTypeID, "", "", wfEnumDataSources.wfDataSourceData)
 
 
             ' *** Get Infobox Values ***
@@ -638,7 +638,7 @@ L0:
             oEventCollection.Add(oInfo, "CMSInfo", -1, -1)
 
             If Not Sys.Main.SysEvents.gbRaiseAfterEventObject(oInfo.oClientInfo, "CMSAddin", "ProspectsMandatory", gsCStr(lSiteTypeID), oEventCollection, sAllErrors) Then
-                oInfo.oClientInfo.oErrors.bAdd(0, sAllErrors, "", wfEnumErrorTypes.wfErrorHard, 0)
+                oInfo.oClientInfo.oErrors.bAdd(0, sAllErrors, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                 oInfo.oClientInfo.LogSysEvent("CMS Addin Fehler gbRaiseAfterEventObject Prospects Mandatory:" & sAllErrors)
                 oInfo.oCMSInfos.Prop("CreateProspect_ErrorText") = sAllErrors
                 Return True
@@ -681,7 +681,7 @@ L0:
                                 lCreateProspect_AddressID = glCInt(Split(sDoubleChecknames, ";")(0))
                                 Dim oCheck As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "Name1,Name2,PhoneNr,EMail,Street,Street2,PostalCode,City,Homepage,MemoText,Country,FaxNr,AddressNumber,ProspectID,ProspectNumber,CustomerID,CustomerNumber,tdAddresses.AddrTitle,MarketingAttribute", _
                                                                                                           "tdAddresses LEFT JOIN tdProspects ON tdProspects.AddressID=tdAddresses.AddressID LEFT JOIN tdCustomers ON tdCustomers.CustomerID=tdAddresses.AddressID", _
-                                                                                                          "tdAddresses.AddressID=" & lCreateProspect_AddressID, "", "", wfEnumDataSources.DataSourceServer)
+                                                                                                          "tdAddresses.AddressID=" & lCreateProspect_AddressID, "", "", wfEnumDataSources.wfDataSourceData)
 
 
                                 sAddressNumber = oCheck.Fields("AddressNumber").sValue
@@ -708,7 +708,7 @@ L0:
 
                                 oCheck.Close()
 
-                                Dim oRSContact As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "FirstName,LastName", "tdContacts", "ContactID=" & gsCStr(lContactID), "", "", wfEnumDataSources.DataSourceServer)
+                                Dim oRSContact As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "FirstName,LastName", "tdContacts", "ContactID=" & gsCStr(lContactID), "", "", wfEnumDataSources.wfDataSourceData)
                                 If Not oRSContact.EOF Then
                                     sCreateProspect_FirstName = oRSContact.Fields("FirstName").sValue
                                     sCreateProspect_LastName = oRSContact.Fields("LastName").sValue
@@ -730,7 +730,7 @@ L0:
                                                     , lCreateProspect_ContactType, lCreateProspect_ContactTopic, sCreateProspect_ContactDesc _
                                                     , lCreateProspect_ContactResult, sCreateProspect_ContactText, sCreateProspect_ContactMemo)
 
-                                lContactID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "ContactID", "tdContacts", "AddressID=" & gsCStr(lCreateProspect_AddressID) & " AND FirstName=" & gsStr2Sql(sCreateProspect_FirstName) & " AND LastName=" & gsStr2Sql(sCreateProspect_LastName), 0, wfEnumDataSources.DataSourceServer)
+                                lContactID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "ContactID", "tdContacts", "AddressID=" & gsCStr(lCreateProspect_AddressID) & " AND FirstName=" & gsStr2Sql(sCreateProspect_FirstName) & " AND LastName=" & gsStr2Sql(sCreateProspect_LastName), 0, wfEnumDataSources.wfDataSourceData)
                                 oInfo.oCMSInfos.Prop("AddressDouble") = 0
 
                             Else
@@ -767,7 +767,7 @@ L0:
             oParams.Prop("Cancel") = False
 
             If Not Sys.Main.SysEvents.gbRaiseBeforeEventObject(oInfo.oClientInfo, "CMSAddin", "Prospects", CStr(lSiteTypeID), oParams, sError) Then
-                oInfo.oClientInfo.oErrors.bAdd(0, sError, "", wfEnumErrorTypes.wfErrorHard, 0)
+                oInfo.oClientInfo.oErrors.bAdd(0, sError, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                 oInfo.oClientInfo.LogSysEvent("CMS Addin Fehler gbRaiseAfterEventObject Prospexts:" & sError)
                 Return False
             End If
@@ -865,7 +865,7 @@ L0:
 
                 ' *** Update AddressRecord ***
 
-                oPropertyRS = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", "tdAddresses", "1=2", "", "", wfEnumDataSources.DataSourceServer)
+                oPropertyRS = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", "tdAddresses", "1=2", "", "", wfEnumDataSources.wfDataSourceData)
 
                 Sys.Data.DynamicObjectTools.gbBuildUpdateExpression(oInfo.oClientInfo, oDynCompare1, oPropertyRS, "AddressID", sSQL)
 
@@ -873,7 +873,7 @@ L0:
                     Sys.Data.DataMethods2.glDBExecute(oInfo.oClientInfo, "UPDATE tdAddresses SET " & sSQL & " WHERE AddressID=" & lCreateProspect_AddressID)
                 End If
 
-                sMemoText = Sys.Data.DataMethods.gsGetDBValue(oInfo.oClientInfo, "MemoText", "tdAddresses", "AddressID=" & lCreateProspect_AddressID, "", wfEnumDataSources.DataSourceServer)
+                sMemoText = Sys.Data.DataMethods.gsGetDBValue(oInfo.oClientInfo, "MemoText", "tdAddresses", "AddressID=" & lCreateProspect_AddressID, "", wfEnumDataSources.wfDataSourceData)
                 If Not sMemoText = "" Then
                     sMemoText = sMemoText & vbCrLf()
 
@@ -885,9 +885,9 @@ L0:
                 Call mbUpdateAttributeFields(oInfo, lCreateProspect_AddressID, dynActions)
 
 
-                lProspectID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "ProspectID", "tdProspects", "AddressID=" & lCreateProspect_AddressID, 0, wfEnumDataSources.DataSourceServer)
+                lProspectID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "ProspectID", "tdProspects", "AddressID=" & lCreateProspect_AddressID, 0, wfEnumDataSources.wfDataSourceData)
 
-                lCustomerID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "CustomerID", "tdCustomers", "AddressID=" & lCreateProspect_AddressID, 0, wfEnumDataSources.DataSourceServer)
+                lCustomerID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "CustomerID", "tdCustomers", "AddressID=" & lCreateProspect_AddressID, 0, wfEnumDataSources.wfDataSourceData)
 
                 oDynCompare1.Prop("ProspectID") = lProspectID
                 oDynCompare1.Prop("CustomerID") = lCustomerID
@@ -899,7 +899,7 @@ L0:
 
                 If glCInt(sCreateProspect_AddrIndustrySector) <> 0 Then
 
-                    If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "AddressID", "tdAddressSectors", "AddressID=" & lCreateProspect_AddressID, wfEnumDataSources.DataSourceServer) Then
+                    If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "AddressID", "tdAddressSectors", "AddressID=" & lCreateProspect_AddressID, wfEnumDataSources.wfDataSourceData) Then
                         sSQL = "INSERT tdAddressSectors(AddressID, IndustrySectorID)VALUES($01,$02)"
                         sSQL = Replace(sSQL, "$01", lCreateProspect_AddressID, True)
                         sSQL = Replace(sSQL, "$02", glCInt(sCreateProspect_AddrIndustrySector), True)
@@ -987,7 +987,7 @@ L0:
 
                 If oInfo.oCMSInfos.lProp("AccountID", 0) <> lCreateProspect_AddressID Then
 
-                    If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdDeliveryAddresses", "AddressID=" & gsCStr(oInfo.oCMSInfos.lProp("AccountID", 0)) & " AND DeliveryAddressID=" & gsCStr(lCreateProspect_AddressID) & " AND LinkType=" & gsCStr(lCreateProspect_UserHostingID), wfEnumDataSources.DataSourceServer) Then
+                    If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdDeliveryAddresses", "AddressID=" & gsCStr(oInfo.oCMSInfos.lProp("AccountID", 0)) & " AND DeliveryAddressID=" & gsCStr(lCreateProspect_AddressID) & " AND LinkType=" & gsCStr(lCreateProspect_UserHostingID), wfEnumDataSources.wfDataSourceData) Then
                         sSQL = "INSERT tdDeliveryAddresses(AddressID,DeliveryAddressID,LinkType) VALUES($1$,$2$,$3$)"
                         sSQL = Replace(sSQL, "$1$", oInfo.oCMSInfos.lProp("AccountID", 0), True)
                         sSQL = Replace(sSQL, "$2$", lCreateProspect_AddressID, True)
@@ -1017,7 +1017,7 @@ L0:
 
             If lContactID = 0 And (Not sCreateProspect_FirstName = "" Or Not sCreateProspect_LastName = "" Or Not sCreateProspect_Memo = "") Then
 
-                If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdContacts", "AddressID=" & gsCStr(lCreateProspect_AddressID) & " AND FirstName=" & gsStr2Sql(sCreateProspect_FirstName) & " AND LastName=" & gsStr2Sql(sCreateProspect_LastName), wfEnumDataSources.DataSourceServer) Then
+                If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdContacts", "AddressID=" & gsCStr(lCreateProspect_AddressID) & " AND FirstName=" & gsStr2Sql(sCreateProspect_FirstName) & " AND LastName=" & gsStr2Sql(sCreateProspect_LastName), wfEnumDataSources.wfDataSourceData) Then
 
                     sSQL = "INSERT tdContacts(ContactID,AddressID,FirstName,LastName,PhoneNr,EMail,Homepage,ContactNumber,Matchcode,AddrTitle,ContactTitle,Position,Department,ContactGroup,FaxNr,PositionText,MobilePhone, FormOfAddress, ContactName,CreationDate,CreationUser)  VALUES($1$,$2$,$3$,$4$,$5$,$6$,$7$,$8$,$9$,$10$,$11$,$12$,$13$,$14$,$15$,$16$,$17$,$18$,$19$,$20$,$21$)"
 
@@ -1075,7 +1075,7 @@ L0:
 
             If Not lCampaignID = 0 Then
 
-                If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdCRMEventParticipants", "CRMEventID=" & gsCStr(lCampaignID) & " AND CRMAddressID=" & CStr(lCreateProspect_AddressID) & " AND CRMContactID=" & gsCStr(lContactID), wfEnumDataSources.DataSourceServer) Then
+                If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdCRMEventParticipants", "CRMEventID=" & gsCStr(lCampaignID) & " AND CRMAddressID=" & CStr(lCreateProspect_AddressID) & " AND CRMContactID=" & gsCStr(lContactID), wfEnumDataSources.wfDataSourceData) Then
 
                     sSQL = "INSERT tdCRMEventParticipants(CRMEventID,CRMAddressID,CRMContactID,Participated) Values($1$,$2$,$3$,-1)"
 
@@ -1090,11 +1090,11 @@ L0:
 
             ' *** Check Newsletter ***
             If bCreateProspect_Newsletter Then
-                oRS = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", "tdNewsletter", "CMSEnabled=-1", "", "", wfEnumDataSources.DataSourceServer)
+                oRS = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", "tdNewsletter", "CMSEnabled=-1", "", "", wfEnumDataSources.wfDataSourceData)
 
                 Do While Not oRS.EOF
 
-                    If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdNewsletterReceivers", "NewsletterID=" & oRS.Item("NewsletterID").sValue & " AND AddressID=" & gsCStr(lCreateProspect_AddressID) & " AND ContactID=0", wfEnumDataSources.DataSourceServer) Then
+                    If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdNewsletterReceivers", "NewsletterID=" & oRS.Item("NewsletterID").sValue & " AND AddressID=" & gsCStr(lCreateProspect_AddressID) & " AND ContactID=0", wfEnumDataSources.wfDataSourceData) Then
 
                         sSQL = "INSERT tdNewsletterReceivers(NewsletterID,AddressID,ContactID) VALUES($1$,$2$,0)"
                         sSQL = Replace(sSQL, "$1$", oRS.Item("NewsletterID").lValue, True)
@@ -1338,7 +1338,7 @@ L0:
                 End If
 
                 Try
-                    If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdCMSUsers", "CMSAccount=" & gsCStr(lCreateProspect_AddressID) & " AND CMSAccountType=1000", wfEnumDataSources.DataSourceServer) Then
+                    If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdCMSUsers", "CMSAccount=" & gsCStr(lCreateProspect_AddressID) & " AND CMSAccountType=1000", wfEnumDataSources.wfDataSourceData) Then
                         sSQL = "INSERT tdCMSUsers(CMSAccount,CMSAccountType) VALUES($1$,$2$)"
                         sSQL = Replace(sSQL, "$1$", lCreateProspect_AddressID, True)
                         sSQL = Replace(sSQL, "$2$", 1000, True)
@@ -1350,7 +1350,7 @@ L0:
 
                 If lContactID <> 0 Then
 
-                    If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdCMSUsers", "CMSAccount=" & gsCStr(lContactID) & " AND CMSAccountType=1050", wfEnumDataSources.DataSourceServer) Then
+                    If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdCMSUsers", "CMSAccount=" & gsCStr(lContactID) & " AND CMSAccountType=1050", wfEnumDataSources.wfDataSourceData) Then
                         Try
                             sSQL = "INSERT tdCMSUsers(CMSAccount,CMSAccountType) VALUES($1$,$2$)"
                             sSQL = Replace(sSQL, "$1$", lContactID, True)
@@ -1364,7 +1364,7 @@ L0:
                 End If
 
                 Try
-                    If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdCMSUserCatalogMembers", "CatalogID=" & gsCStr(lUserCatalogID) & " AND AccountID=" & gsCStr(lCreateProspect_AddressID) & " AND AccountType=1000", wfEnumDataSources.DataSourceServer) Then
+                    If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdCMSUserCatalogMembers", "CatalogID=" & gsCStr(lUserCatalogID) & " AND AccountID=" & gsCStr(lCreateProspect_AddressID) & " AND AccountType=1000", wfEnumDataSources.wfDataSourceData) Then
                         sSQL = "INSERT tdCMSUserCatalogMembers(CatalogID,AccountID,AccountType) VALUES($1$,$2$,$3$)"
                         sSQL = Replace(sSQL, "$1$", lUserCatalogID, True)
                         sSQL = Replace(sSQL, "$2$", lCreateProspect_AddressID, True)
@@ -1378,7 +1378,7 @@ L0:
 
                 If Not lContactID = 0 Then
                     Try
-                        If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdCMSUserCatalogMembers", "CatalogID=" & gsCStr(lUserCatalogID) & " AND AccountID=" & gsCStr(lContactID) & " AND AccountType=1050", wfEnumDataSources.DataSourceServer) Then
+                        If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "*", "tdCMSUserCatalogMembers", "CatalogID=" & gsCStr(lUserCatalogID) & " AND AccountID=" & gsCStr(lContactID) & " AND AccountType=1050", wfEnumDataSources.wfDataSourceData) Then
                             sSQL = "INSERT tdCMSUserCatalogMembers(CatalogID,AccountID,AccountType) VALUES($1$,$2$,$3$)"
                             sSQL = Replace(sSQL, "$1$", lUserCatalogID, True)
                             sSQL = Replace(sSQL, "$2$", lContactID, True)
@@ -1453,7 +1453,7 @@ L0:
             oParams.Prop("Hosting") = oDynHosting
 
             If Not Sys.Main.SysEvents.gbRaiseAfterEventObject(oInfo.oClientInfo, "CMSAddin", "Prospects", CStr(lSiteTypeID), oParams, sError) Then
-                oInfo.oClientInfo.oErrors.bAdd(0, sError, "", wfEnumErrorTypes.wfErrorHard, 0)
+                oInfo.oClientInfo.oErrors.bAdd(0, sError, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                 oInfo.oClientInfo.LogSysEvent("CMS Addin Fehler gbRaiseAfterEventObject Prospects:" & sError)
                 oInfo.oCMSInfos.Prop("CreateProspect_ErrorText") = sError
                 Return True
@@ -1528,7 +1528,7 @@ L0:
 
         Dim oRS As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "tdAttributes.AttributeName", _
                                                           "tdAttributes inner join tdAttributeTargets on tdAttributes.AttributeName = tdAttributeTargets.AttributeName", _
-                                                          "AttributeEntity=1000", "", "", wfEnumDataSources.DataSourceServer)
+                                                          "AttributeEntity=1000", "", "", wfEnumDataSources.wfDataSourceData)
 
         Do Until oRS.EOF
             oInfo.oCMSInfos.gbRemoveProperty("CreateProspect_" & oRS.Item("AttributeName").sValue)
@@ -1626,7 +1626,7 @@ L0:
         oInfo = CType(oCMSInfo, ASPCMSInfo)
 
         'prüfen ob ein neuer Kontakt am Start gesetzt wurde
-        lStatusID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "InitAddressStatusID", "tdCMSSiteTypeCreateProspects", "SiteTypeID=" & lSiteTypeID, 0, wfEnumDataSources.DataSourceServer)
+        lStatusID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "InitAddressStatusID", "tdCMSSiteTypeCreateProspects", "SiteTypeID=" & lSiteTypeID, 0, wfEnumDataSources.wfDataSourceData)
         If lStatusID > 0 Then
             lContactID = ASPCMSFunctions.glStatusGetValue(oInfo, lStatusID)
 
@@ -1635,7 +1635,7 @@ L0:
                 oInfo.oCMSInfos.gbRemoveProperty("CreateProspect_ErrorText")
 
                 If lContactID > 0 Then
-                    oRS = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "tdAddresses.*,tdCustomers.EUVATNumber", "tdAddresses LEFT JOIN tdCustomers ON tdAddresses.AddressID=tdCustomers.AddressID", "tdAddresses.AddressID=" & lContactID, "", "", wfEnumDataSources.DataSourceServer)
+                    oRS = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "tdAddresses.*,tdCustomers.EUVATNumber", "tdAddresses LEFT JOIN tdCustomers ON tdAddresses.AddressID=tdCustomers.AddressID", "tdAddresses.AddressID=" & lContactID, "", "", wfEnumDataSources.wfDataSourceData)
                     If Not oRS.EOF Then
                         Call gbSetCMSInfoAddress(oInfo, lContactID, oRS.Item("Name1").sValue, oRS.Item("Name2").sValue, oRS.Item("PhoneNr").sValue, oRS.Item("EMail").sValue, oRS.Item("Street").sValue, oRS.Item("PostalCode").sValue, oRS.Item("City").sValue, oRS.Item("Homepage").sValue, String.Empty, String.Empty, String.Empty, oRS.Item("Country").sValue, oRS.Item("FaxNr").sValue, oRS.Item("EUVATNumber").sValue, String.Empty, oRS.Item("AddrTitle").sValue, String.Empty, 0, String.Empty, oRS.Item("MarketingAttribute").sValue, oRS.Item("Street2").sValue, 0, 0, "", 0, "", "")
                     End If
@@ -1670,12 +1670,12 @@ L0:
                 Dim sSQL As String = String.Empty
 
                 'Sichern, dass zu dieser Adresse ein Attributdatensatz existiert
-                If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "RecordID", "tdAttributeValues", "EntityID=1000 AND RecordID=" & lAddressID, wfEnumDataSources.DataSourceServer) Then
+                If Not Sys.Data.DataMethods.gbDBExists(oInfo.oClientInfo, "RecordID", "tdAttributeValues", "EntityID=1000 AND RecordID=" & lAddressID, wfEnumDataSources.wfDataSourceData) Then
                     sSQL = "INSERT tdAttributeValues(RecordID,EntityID" & sSQLFields & ") VALUES(" & lAddressID & ",1000" & sSQLValues & ")"
                     Sys.Data.DataMethods2.glDBExecute(oInfo.oClientInfo, sSQL)
                 End If
 
-                Dim oPropertyRS As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", "tdAttributeValues", "1=2", "", "", wfEnumDataSources.DataSourceServer)
+                Dim oPropertyRS As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "*", "tdAttributeValues", "1=2", "", "", wfEnumDataSources.wfDataSourceData)
                 sSQL = String.Empty
                 Call Sys.Data.DynamicObjectTools.gbBuildUpdateExpression(oInfo.oClientInfo, oDynValues, oPropertyRS, String.Empty, sSQL)
                 Sys.Data.DataMethods2.glDBExecute(oInfo.oClientInfo, "UPDATE tdAttributeValues SET " & sSQL & " WHERE RecordID=" & lAddressID & " AND EntityID=1000")
@@ -1688,7 +1688,7 @@ L0:
 
                         Dim lType As wfEnumAttributeTypes
 
-                        lType = CType(Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "AttributeType", "tdAttributes", "AttributeName=" & gsStr2Sql(oActionProp.sName), 0, wfEnumDataSources.DataSourceServer), wfEnumAttributeTypes)
+                        lType = CType(Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "AttributeType", "tdAttributes", "AttributeName=" & gsStr2Sql(oActionProp.sName), 0, wfEnumDataSources.wfDataSourceData), wfEnumAttributeTypes)
 
                         Select Case lType
                             Case wfEnumAttributeTypes.wfAttributeTypesTextLong
@@ -1725,14 +1725,14 @@ L0:
         End If
         oFieldParameter = Nothing
 
-        lSiteTypeID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts", "LayoutID=" & lLayoutID, 0, wfEnumDataSources.DataSourceServer)
-        sField = Sys.Data.DataMethods.gsGetDBValue(oInfo.oClientInfo, "StatusFields", "tdCMSSiteTypeCreateProspects", "SiteTypeID=" & lSiteTypeID, "", wfEnumDataSources.DataSourceServer)
+        lSiteTypeID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts", "LayoutID=" & lLayoutID, 0, wfEnumDataSources.wfDataSourceData)
+        sField = Sys.Data.DataMethods.gsGetDBValue(oInfo.oClientInfo, "StatusFields", "tdCMSSiteTypeCreateProspects", "SiteTypeID=" & lSiteTypeID, "", wfEnumDataSources.wfDataSourceData)
 
         If sField.Length > 0 Then
             Dim oXml As New Sys.Xml.XmlDocument
 
             If Not oXml.loadXML(sField) Then
-                Call Sys.Tools.BasicFunctions.LogSysEvent("Fehler in mbProcessStatusFields: " & oXml.parseError.reason, "dorrador", Sys.Tools.wfEnumEventLogEntryTypes.EventLogEntryTypeError, 0)
+                Call Sys.Tools.BasicFunctions.LogSysEvent("Fehler in mbProcessStatusFields: " & oXml.parseError.reason, "dorrador", Sys.Tools.wfEnumEventLogEntryTypes.Error, 0)
                 Return False
             End If
 

@@ -340,7 +340,7 @@ Public Class FunctionsCreateProspects
 
             If lTemplateCustomer = 0 Then Throw New Exception("Es existiert kein Vorlagekunde!")
 
-            rsCustomerTemplate = grsGetDBRecordset(oClientInfo, "*", "tdCustomers", "CustomerID=" & lTemplateCustomer.ToString, , , wfEnumDataSources.wfdbDefault)
+            rsCustomerTemplate = grsGetDBRecordset(oClientInfo, "*", "tdCustomers", "CustomerID=" & lTemplateCustomer.ToString, , , wfEnumDataSources.wfDataSourceData)
 
             If rsCustomerTemplate.EOF Then Throw New Exception("Der Vorlagekunde konnte nicht ermittelt werden!")
 

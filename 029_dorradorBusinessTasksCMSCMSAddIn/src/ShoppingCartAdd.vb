@@ -40,14 +40,14 @@ Public Class ShoppingCartAdd
         oParam = Nothing
 
         lSiteTypeID = glGetDBValue(oInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts",
-                                   "LayoutID=" & lLayoutID, 0, wfEnumDataSources.wfCurrentDatabase)
+                                   "LayoutID=" & lLayoutID, 0, wfEnumDataSources.wfDataSourceData)
 
         'Aktuellen SiteTypeWert in CMSInfo editieren
         oInfo.lCurrentSiteTypeID = lSiteTypeID
 
         ors = grsGetDBRecordset(oInfo.oClientInfo, "*", "tdCMSSiteTypeShoppingCartAdd",
                                "SiteTypeID=" & lSiteTypeID, "", "",
-                               wfEnumDataSources.wfCurrentDatabase)
+                               wfEnumDataSources.wfDataSourceData)
 
         If Not ors.EOF Then
             bAddQuantity = ors.Fields("AddQuantity").bValue
@@ -150,7 +150,7 @@ Public Class ShoppingCartAdd
                     lVariantID = 0
 
                     If Not gbRaiseBeforeEventObject(oInfo.oClientInfo, "CMSAddin", "ShoppingCartAdd", oParam.sKey, oObj, sErrorDescription) Then
-                        oinfo.oClientInfo.oErrors.bAdd(0, sErrorDescription, "", wfEnumErrorTypes.wfInformation, 0)
+                        oinfo.oClientInfo.oErrors.bAdd(0, sErrorDescription, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                         oInfo.oClientInfo.LogSysEvent("CMS Addin Fehler gbRaiseBeforeEventObject ShoppingCartCreateOrder:" & sErrorDescription)
                         Exit Function
                     End If
@@ -178,7 +178,7 @@ Public Class ShoppingCartAdd
                         lProductID = DataMethods.glGetDBValue(oInfo.oClientInfo, "tdProducts.ProductID",
                                                                "tdProducts inner join tdWebshopProducts on tdProducts.ProductID = tdWebshopProducts.ProductID",
                                                                "ProductNumber=" & DataTools.gsStr2Sql(sBIKCustomerNumber),
-                                                               0, wfEnumDataSources.wfCurrentDatabase)
+                                                               0, wfEnumDataSources.wfDataSourceData)
 
                         If lProductID = 0 Then
                             sProduct = "Es wurde kein Artikel bei der Suche gefunden."
@@ -194,7 +194,7 @@ Public Class ShoppingCartAdd
                         If Not gbDBExists(oInfo.oClientInfo, "ProductID",
                                           "tdProductDimensions inner join tdDimensions on tdProductDimensions.DimensionID = tdDimensions.DimensionID",
                                           "ProductID=" & lProductID & " and Mandetory=-1",
-                                          wfEnumDataSources.wfCurrentDatabase) Then
+                                          wfEnumDataSources.wfDataSourceData) Then
                             lVariantID = 0
                         Else
                             lProductID = 0
@@ -214,7 +214,7 @@ Public Class ShoppingCartAdd
 
                 'Query Informationen neu führen
                 If Not gbRaiseBeforeEventObject(oInfo.oClientInfo, "CMSAddin", "ShoppingCartAddPosition", "", oObj, sErrorDescription) Then
-                    oInfo.oClientInfo.oErrors.bAdd(0, sErrorDescription, "", wfEnumErrorTypes.wfInformation, 0)
+                    oInfo.oClientInfo.oErrors.bAdd(0, sErrorDescription, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                     oInfo.oClientInfo.LogSysEvent("CMS Addin Fehler gbRaiseAfterEventObject ShoppingCartAddPosition:" & sErrorDescription)
                     Return False
                 End If
@@ -279,7 +279,7 @@ Public Class ShoppingCartAdd
 
                     'Query Informationen neu führen
                     If Not gbRaiseAfterEventObject(oInfo.oClientInfo, "CMSAddin", "ShoppingCartAddPosition", "", oObj, sErrorDescription) Then
-                        oInfo.oClientInfo.oErrors.bAdd(0, sErrorDescription, "", wfEnumErrorTypes.wfInformation, 0)
+                        oInfo.oClientInfo.oErrors.bAdd(0, sErrorDescription, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                         oInfo.oClientInfo.LogSysEvent("CMS Addin Fehler gbRaiseAfterEventObject ShoppingCartAddPosition:" & sErrorDescription)
                         Return False
                     End If
@@ -350,7 +350,7 @@ Public Class ShoppingCartAdd
                     oObj.Prop("Quantity") = DataTypeFunctions.Abs(bCurr)
 
                     If Not gbRaiseAfterEventObject(oInfo.oClientInfo, "CMSAddin", "ShoppingCartAddPosition", "", oObj, sErrorDescription) Then
-                        oInfo.oClientInfo.oErrors.bAdd(0, sErrorDescription, "", wfEnumErrorTypes.wfInformation, 0)
+                        oInfo.oClientInfo.oErrors.bAdd(0, sErrorDescription, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                         oInfo.oClientInfo.LogSysEvent("CMS Addin Fehler gbRaiseAfterEventObject ShoppingCartAddPosition:" & sErrorDescription)
                         Return False
                     End If

@@ -31,11 +31,11 @@ Public Class BackgroundPage
             With Info.oClientInfo
                 ' The language is put into a quoted SQL literal, so single quotes are doubled
                 ' first.
-                sImage = gsGetDBValue(Info.oClientinfo, "Image", "tdCMSImages", "ContentID=" & lContentID & " AND ShowLanguage='" & Replace(Info.sLanguage, "'", "''") & "'", , wfEnumDataSources.iDataCache)
+                sImage = gsGetDBValue(Info.oClientinfo, "Image", "tdCMSImages", "ContentID=" & lContentID & " AND ShowLanguage='" & Replace(Info.sLanguage, "'", "''") & "'", , wfEnumDataSources.wfDataSourceData)
                 ' Falls back to the internal language only when no image was found and that
                 ' language differs, so the same query is never run twice.
                 If (sImage = "") And (Info.sLanguageInternal <> Info.sLanguage) Then
-                    sImage = gsGetDBValue(Info.oClientinfo, "Image", "tdCMSImages", "ContentID=" & lContentID & " AND ShowLanguage='" & Replace(Info.sLanguageInternal, "'", "''") & "'", , wfEnumDataSources.iDataCache)
+                    sImage = gsGetDBValue(Info.oClientinfo, "Image", "tdCMSImages", "ContentID=" & lContentID & " AND ShowLanguage='" & Replace(Info.sLanguageInternal, "'", "''") & "'", , wfEnumDataSources.wfDataSourceData)
                 End If
                 ' If neither language has an image, the result is just the path prefix.
                 fsString.bAppend(gsGetPathPrefix(Info, True) & sImage)

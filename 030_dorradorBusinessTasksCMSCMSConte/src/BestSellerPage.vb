@@ -105,7 +105,7 @@ Public Class BestSellerPage
         ' ProductCount is the number of grouped sales rows per product, so the best sellers come
         ' first.
         sOrderBy = "ProductCount DESC"
-        mfrsGetBestsellerProducts = gfrsGetFastRecordsetCache(oCMSInfo.oClientInfo, sFields, sTables, sWhere, sGroupBy, sOrderBy, wfEnumDataSources.iDataCache)
+        mfrsGetBestsellerProducts = gfrsGetFastRecordsetCache(oCMSInfo.oClientInfo, sFields, sTables, sWhere, sGroupBy, sOrderBy, wfEnumDataSources.wfDataSourceData)
     End Function
     Private Function msAddBestsellerHeader(ByVal sHeaderDescription As String, ByVal sFormatClass As String) As String
         Dim fsString As New FastString

@@ -53,22 +53,22 @@ Public Overloads Function gsGetContent(ByVal oInfo As Object, _
 
             ' UseType 0 is the normal image and 1 the mouseover image. Each falls back to the
             ' internal language when none exists for the display language.
-            sImageName = gsGetDBValue(.oClientInfo, "Image", "tdCMSImages", "UseType=0 AND ContentID=" & lContentID & " AND ShowLanguage=" & gsStr2Sql(.sLanguage), "", PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            sImageName = gsGetDBValue(.oClientInfo, "Image", "tdCMSImages", "UseType=0 AND ContentID=" & lContentID & " AND ShowLanguage=" & gsStr2Sql(.sLanguage), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             If sImageName = "" And .sLanguageInternal <> .sLanguage Then
-                sImageName = gsGetDBValue(.oClientInfo, "Image", "tdCMSImages", "UseType=0 AND ContentID=" & lContentID & " AND ShowLanguage=" & gsStr2Sql(.sLanguageInternal), "", PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+                sImageName = gsGetDBValue(.oClientInfo, "Image", "tdCMSImages", "UseType=0 AND ContentID=" & lContentID & " AND ShowLanguage=" & gsStr2Sql(.sLanguageInternal), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             End If
-            sImageNameMouseover = gsGetDBValue(.oClientInfo, "Image", "tdCMSImages", "UseType=1 AND ContentID=" & lContentID & " AND ShowLanguage=" & gsStr2Sql(.sLanguage), "", PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            sImageNameMouseover = gsGetDBValue(.oClientInfo, "Image", "tdCMSImages", "UseType=1 AND ContentID=" & lContentID & " AND ShowLanguage=" & gsStr2Sql(.sLanguage), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             If sImageNameMouseover = "" And .sLanguageInternal <> .sLanguage Then
-                sImageNameMouseover = gsGetDBValue(.oClientInfo, "Image", "tdCMSImages", "UseType=1 AND ContentID=" & lContentID & " AND ShowLanguage=" & gsStr2Sql(.sLanguageInternal), "", PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+                sImageNameMouseover = gsGetDBValue(.oClientInfo, "Image", "tdCMSImages", "UseType=1 AND ContentID=" & lContentID & " AND ShowLanguage=" & gsStr2Sql(.sLanguageInternal), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             End If
-            lObjectType = CInt(gsGetDBValue(.oClientInfo, "ContentTypeID", "tdCMSContents", "ContentID=" & lContentID, "0", PublicEnums.wfEnumDataSources.wfDataSourceDefault))
+            lObjectType = CInt(gsGetDBValue(.oClientInfo, "ContentTypeID", "tdCMSContents", "ContentID=" & lContentID, "0", PublicEnums.wfEnumDataSources.wfDataSourceData))
             orsButtons = grsGetDBRecordset(.oClientInfo, _
                                            "*", _
                                            "tdCMSButtons left outer join tdCMSSiteTypeFields on tdCMSButtons.SiteTypeFieldID=tdCMSSiteTypeFields.SiteTypeFieldID", _
                                            "ContentID=" & lContentID, _
                                            "", _
                                            "", _
-                                           PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+                                           PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             ' Only the first button row is read. Without a row every setting keeps its
             ' default: no text, no target, no onclick.
@@ -379,7 +379,7 @@ Public Class CalenderPage : Implements ICMSContentTypeClass
                                                 "ContentID=" & lContentID, _
                                                 "", _
                                                 "", _
-                                                PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+                                                PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                 ' Only the first calendar row is read. Without a row every ID stays 0 and the
                 ' date comes from the status value or today.
@@ -451,7 +451,7 @@ Public Class CalenderPage : Implements ICMSContentTypeClass
                 ' name as UserInitials. The next call replaces it with the calendar HTML.
                 sCurrentCalChannel = gsGetDBValue(.oClientInfo, "ResourceID", _
                                                   "tdResources", "UserInitials=" & gsStr2Sql(.oCMSInfos.sProp("Login_UserName", "")), _
-                                                  "", PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+                                                  "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                 ' WithDetails is inverted before it is passed.
                 sCurrentCalChannel = ofMonth.sHTML(.oClientInfo, _

@@ -41,7 +41,7 @@ Public Class OptionPage
     Try
       oCMSInfo = CType(oInfo, ASPCMSInfo)
 
-      rsData = grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tdCMSOptions left outer join tdCMSSiteTypeFields on tdCMSOptions.SiteTypeFieldID=tdCMSSiteTypeFields.SiteTypeFieldID", "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDatabaseTable)
+      rsData = grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tdCMSOptions left outer join tdCMSSiteTypeFields on tdCMSOptions.SiteTypeFieldID=tdCMSSiteTypeFields.SiteTypeFieldID", "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDataSourceData)
       ' With no row every string stays empty, so the output is a radio input with no ID or NAME,
       ' Value="", and Checked, because "" equals "".
       If rsData.EOF = False Then

@@ -62,7 +62,7 @@ Public Class ProductCatalogPage
       If mbGetContentImages(oCMSInfo, lContentID, sDefaultImage, sSelectedImage, sEndImage, sSeperatorImage) = False Then Throw New Exception(String.Empty)
 
       Dim rsSourceData As Recordset
-      rsSourceData = grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tdCMSProductCatalogs", "ContentID=" & gsCStr(lContentID), "", "", wfEnumDataSources.wfDatabaseTable)
+      rsSourceData = grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tdCMSProductCatalogs", "ContentID=" & gsCStr(lContentID), "", "", wfEnumDataSources.wfDataSourceData)
       ' Loads the configuration properties from the content's tdCMSProductCatalogs row. Failure
       ' ends up in the wrapped exception below.
       If gbInit(oConfig, rsSourceData) = False Then Throw New Exception()
@@ -88,7 +88,7 @@ Public Class ProductCatalogPage
       ' LIKE '_' matches exactly one character, so only direct children are listed. Example:
       ' parent tree "0001." gives LIKE '0001.____.'.
       If oConfig.lProp("MainProductCatalogID", 0) > 0 Then
-        sParentCatalogTree = gsGetDBValue(oCMSInfo.oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" & gsCStr(oConfig.lProp("MainProductCatalogID", 0)), "", wfEnumDataSources.wfDatabaseTable)
+        sParentCatalogTree = gsGetDBValue(oCMSInfo.oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" & gsCStr(oConfig.lProp("MainProductCatalogID", 0)), "", wfEnumDataSources.wfDataSourceData)
         sFilter = "pc.CatalogTree LIKE " & gsStr2Sql(sParentCatalogTree & "____.")
       Else
         sFilter = "pc.CatalogTree LIKE " & gsStr2Sql("____.")
@@ -118,13 +118,13 @@ Public Class ProductCatalogPage
       ' linked to becomes active. That is 0 when the product has no link.
       If lActiveProductID > 0 Then
         ' Check ob aktueller Katalog Produkt enthält
-        If gbDBExists(oCMSInfo.oClientInfo, "CatalogID", "tdProductCatalogProducts", "ProductID=" & lActiveProductID & " AND CatalogID=" & lActiveCatalogID, wfEnumDataSources.wfDatabaseTable) = False Then
-          lActiveCatalogID = glGetDBValue(oCMSInfo.oClientInfo, "CatalogID", "tdProductCatalogProducts", "ProductID=" & lActiveProductID, 0, wfEnumDataSources.wfDatabaseTable)
+        If gbDBExists(oCMSInfo.oClientInfo, "CatalogID", "tdProductCatalogProducts", "ProductID=" & lActiveProductID & " AND CatalogID=" & lActiveCatalogID, wfEnumDataSources.wfDataSourceData) = False Then
+          lActiveCatalogID = glGetDBValue(oCMSInfo.oClientInfo, "CatalogID", "tdProductCatalogProducts", "ProductID=" & lActiveProductID, 0, wfEnumDataSources.wfDataSourceData)
         End If
       End If
 
       ' An unknown catalog ID yields "", so no entry is selected or expanded.
-      sActiveCatalogTree = gsGetDBValue(oCMSInfo.oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" & lActiveCatalogID, "", wfEnumDataSources.wfDatabaseTable)
+      sActiveCatalogTree = gsGetDBValue(oCMSInfo.oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" & lActiveCatalogID, "", wfEnumDataSources.wfDataSourceData)
       ' Publishes the active tree under status -13.
       gbStatusSetValue(oCMSInfo, -13, sActiveCatalogTree)
 
@@ -132,7 +132,7 @@ Public Class ProductCatalogPage
       rsProductCatalog = gfrsGetFastRecordsetCache(oCMSInfo.oClientInfo, msFields, _
                                                    "tdProductCatalogs pc  left join tdProductCatalogDesc as pcd on pc.CatalogID = pcd.CatalogID  and Language=" & gsStr2Sql(oCMSInfo.sLanguage), _
                                                    sFilter, _
-                                                   String.Empty, "pc.CatalogTree,CatalogDesc", wfEnumDataSources.wfDatabaseTable)
+                                                   String.Empty, "pc.CatalogTree,CatalogDesc", wfEnumDataSources.wfDataSourceData)
 
       sCode.bAppend("<TABLE BORDER=0 CELLSPACING=0 CELLPADDING=0 height=100% width=100%>")
       oConfig.Prop("HeaderDescription") = gsTranslatePortal(oCMSInfo, _
@@ -202,7 +202,7 @@ Public Class ProductCatalogPage
       rsProductCatalog = gfrsGetFastRecordsetCache(oCMSInfo.oClientInfo, msFields, _
                                                    "tdProductCatalogs pc  left join tdProductCatalogDesc as pcd on pc.CatalogID = pcd.CatalogID  and Language=" & gsStr2Sql(oCMSInfo.sLanguage), _
                                                    "pc.CatalogTree LIKE " & gsStr2Sql(sCatalogTree & "____."), _
-                                                   String.Empty, "pc.CatalogTree,pc.CatalogDesc", wfEnumDataSources.wfDatabaseTable)
+                                                   String.Empty, "pc.CatalogTree,pc.CatalogDesc", wfEnumDataSources.wfDataSourceData)
       Do Until rsProductCatalog.EOF = True
         oHTML.bAppend(msGetProductCatalog(oCMSInfo, _
                                           sActiveCatalogTree, _
@@ -224,7 +224,7 @@ Public Class ProductCatalogPage
       rsProductCatalog = gfrsGetFastRecordsetCache(oCMSInfo.oClientInfo, msFields, _
                                                    "tdProductCatalogs pc  left join tdProductCatalogDesc as pcd on pc.CatalogID = pcd.CatalogID  and Language=" & gsStr2Sql(oCMSInfo.sLanguage), _
                                                    "pc.CatalogTree LIKE " & gsStr2Sql(sCatalogTree & "____.") _
-                                                   , String.Empty, "pc.CatalogTree,pc.CatalogDesc", wfEnumDataSources.wfDatabaseTable)
+                                                   , String.Empty, "pc.CatalogTree,pc.CatalogDesc", wfEnumDataSources.wfDataSourceData)
       mlIdentMargin = mlIdentMargin + mlDefaultIdentMargin
       Do Until rsProductCatalog.EOF = True
         oHTML.bAppend(msGetProductCatalog(oCMSInfo, _
@@ -402,19 +402,19 @@ Public Class ProductCatalogPage
 
     Dim sWhere As String = " AND ContentID=" & lContentID & " AND ShowLanguage=" & gsStr2Sql(oCMSInfo.sLanguage)
 
-    sDefaultImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=0" & sWhere, "", wfEnumDataSources.wfDatabaseTable)
-    sSelectedImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=2" & sWhere, "", wfEnumDataSources.wfDatabaseTable)
-    sEndImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=3" & sWhere, "", wfEnumDataSources.wfDatabaseTable)
-    sSeperatorImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=4" & sWhere, "", wfEnumDataSources.wfDatabaseTable)
+    sDefaultImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=0" & sWhere, "", wfEnumDataSources.wfDataSourceData)
+    sSelectedImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=2" & sWhere, "", wfEnumDataSources.wfDataSourceData)
+    sEndImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=3" & sWhere, "", wfEnumDataSources.wfDataSourceData)
+    sSeperatorImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=4" & sWhere, "", wfEnumDataSources.wfDataSourceData)
 
     ' Only images still empty fall back to the internal language. An image missing in both
     ' languages stays "".
     If oCMSInfo.sLanguageInternal <> oCMSInfo.sLanguage Then
       sWhere = " AND ContentID=" & lContentID & " AND ShowLanguage=" & gsStr2Sql(oCMSInfo.sLanguageInternal)
-      If sDefaultImage.Length = 0 Then sDefaultImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=0" & sWhere, "", wfEnumDataSources.wfDatabaseTable)
-      If sSelectedImage.Length = 0 Then sSelectedImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=2" & sWhere, "", wfEnumDataSources.wfDatabaseTable)
-      If sEndImage.Length = 0 Then sEndImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=3" & sWhere, "", wfEnumDataSources.wfDatabaseTable)
-      If sSeperatorImage.Length = 0 Then sSeperatorImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=4" & sWhere, "", wfEnumDataSources.wfDatabaseTable)
+      If sDefaultImage.Length = 0 Then sDefaultImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=0" & sWhere, "", wfEnumDataSources.wfDataSourceData)
+      If sSelectedImage.Length = 0 Then sSelectedImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=2" & sWhere, "", wfEnumDataSources.wfDataSourceData)
+      If sEndImage.Length = 0 Then sEndImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=3" & sWhere, "", wfEnumDataSources.wfDataSourceData)
+      If sSeperatorImage.Length = 0 Then sSeperatorImage = gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=4" & sWhere, "", wfEnumDataSources.wfDataSourceData)
     End If
 
     Return True

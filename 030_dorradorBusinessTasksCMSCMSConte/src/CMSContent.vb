@@ -47,7 +47,7 @@ Public Class CheckboxPage
             oRs = DataMethods.grsGetDBRecordset(oInfoASPCMS.oClientInfo, "*", _
                                             "tdCMSCheckboxs left outer join tdCMSSiteTypeFields " & _
                                             "on tdCMSCheckboxs.SiteTypeFieldID=tdCMSSiteTypeFields.SiteTypeFieldID", _
-                                            "ContentID=" & lContentID, "", "", PublicEnums.wfEnumDataSources.Defined)
+                                            "ContentID=" & lContentID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             If Not oRs.EOF Then
                 sInternalName = oRs.get_Fields("InternalName").sValue
                 sStatusName = oRs.get_Fields("InternalNameExtensionStatus").sValue
@@ -234,7 +234,7 @@ Public Class ComboPage
             oRs = DataMethods.grsGetDBRecordset(oInfoASPCMS.oClientInfo, "*", _
                                             "tdCMSCombo left outer join tdCMSSiteTypeFields " & _
                                             "on tdCMSCombo.SiteTypeFieldID=tdCMSSiteTypeFields.SiteTypeFieldID", _
-                                            "ContentID=" & lContentID, "", "", PublicEnums.wfEnumDataSources.Defined)
+                                            "ContentID=" & lContentID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             If Not oRs.EOF Then
                 sInternalName = oRs.get_Fields("InternalName").sValue
                 sValueField = oRs.get_Fields("ValueField").sValue
@@ -438,7 +438,7 @@ Public Class DetailLayoutPage
             ' and renders nothing.
             oRs = DataMethods.gfrsGetFastRecordset(oInfoASPCMS.oClientInfo, "tdCMSDetailLayouts.LayoutID,SiteTypeID,AbsoluteGroup", _
                                         "tdCMSDetailLayouts inner join tdCMSLayouts on tdCMSDetailLayouts.LayoutID = tdCMSLayouts.LayoutID", _
-                                        "ContentID=" & lContentID, "", "", PublicEnums.wfEnumDataSources.Defined)
+                                        "ContentID=" & lContentID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             If Not oRs.EOF Then
                 lLayoutID = oRs.get_Fields(0).lValue
@@ -497,7 +497,7 @@ Public Class EventPage
         Try
             oInfoASPCMS = CType(oInfo, ASPCMSInfo)
 
-            oRs = DataMethods.grsGetDBRecordset(oInfoASPCMS.oClientInfo, "*", "tdCMSContentEvent", "ContentID=" & lContentID, "", "", PublicEnums.wfEnumDataSources.Defined)
+            oRs = DataMethods.grsGetDBRecordset(oInfoASPCMS.oClientInfo, "*", "tdCMSContentEvent", "ContentID=" & lContentID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             ' A missing row or an empty event name renders nothing, and the event is not
             ' raised.

@@ -157,7 +157,7 @@ Public Class ListPage
         oInfoInt = oInfo
 
         ' Contents abfragen
-        rs = grsGetDBRecordset(oInfoInt.oClientInfo, "*", "tdCMSListEntry", "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDataSourceDefault)
+        rs = grsGetDBRecordset(oInfoInt.oClientInfo, "*", "tdCMSListEntry", "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDataSourceData)
 
         'Listensicht
         If rs.EOF Then
@@ -177,7 +177,7 @@ Public Class ListPage
         lCurrentPage = oInfoInt.oCMSInfos.lProp("List_Page_" & oInfoInt.lCurrentSiteTypeID, 1)
         lPageSize = oInfoInt.oCMSInfos.lProp("List_PageSize_" & oInfoInt.lCurrentSiteTypeID, 0)
         If lPageSize = 0 Then
-            lPageSize = glGetDBValue(oInfoInt.oClientInfo, "ShowRecords", "tdCMSLists", "SiteTypeID=" & oInfoInt.lCurrentSiteTypeID, -1, wfEnumDataSources.wfDataSourceDefault)
+            lPageSize = glGetDBValue(oInfoInt.oClientInfo, "ShowRecords", "tdCMSLists", "SiteTypeID=" & oInfoInt.lCurrentSiteTypeID, -1, wfEnumDataSources.wfDataSourceData)
             ' A ShowRecords of 0, or no tdCMSLists row (default -1), means show all rows. From
             ' here on lPageSize is either positive or -1.
             If lPageSize = 0 Then lPageSize = -1
@@ -216,7 +216,7 @@ Public Class ListPage
         lListLayoutID = oInfoInt.oDesign.mlGetAlternateLayoutID(oInfoInt, lListLayoutID, lListLayoutID)
 
         'SiteTypeClassID für die Layouts bestimmen
-        lSiteTypeClassID = glGetDBValue(oInfoInt.oClientInfo, "SiteTypeClassID", "tdCMSLayouts inner join tdCMSSiteTypes on tdCMSLayouts.SiteTypeID = tdCMSSiteTypes.SiteTypeID", "LayoutID = " & lCurrentAlternativeID, 0, wfEnumDataSources.wfDataSourceDefault)
+        lSiteTypeClassID = glGetDBValue(oInfoInt.oClientInfo, "SiteTypeClassID", "tdCMSLayouts inner join tdCMSSiteTypes on tdCMSLayouts.SiteTypeID = tdCMSSiteTypes.SiteTypeID", "LayoutID = " & lCurrentAlternativeID, 0, wfEnumDataSources.wfDataSourceData)
 
 
         'Begin der List Area TRs
@@ -228,7 +228,7 @@ Public Class ListPage
 
         ' Listendaten abrufen
         If lAbsoluteGroupID <> 0 Then
-            sGroupsTree = gsGetDBValue(oInfoInt.oClientInfo, "SiteGroupTree", "tdCMSSiteGroups", "SiteGroupID=" & lAbsoluteGroupID, "", wfEnumDataSources.wfDataSourceDefault)
+            sGroupsTree = gsGetDBValue(oInfoInt.oClientInfo, "SiteGroupTree", "tdCMSSiteGroups", "SiteGroupID=" & lAbsoluteGroupID, "", wfEnumDataSources.wfDataSourceData)
         Else
             sGroupsTree = oInfoInt.sGroupTree
         End If
@@ -341,12 +341,12 @@ Public Class ListPage
                 If lAbsoluteGroupID <> 0 Then
                     ' Only sites with ShowInMenu=-1 are listed, ordered by KeyOrder, then
                     ' SiteDesc.
-                    rs = grsGetDBRecordset(oInfoInt.oClientInfo, "tdCMSSiteGroupSites.SiteID,SiteDesc,CheckRights", "tdCMSSiteGroupSites inner join tdCMSSites on tdCMSSiteGroupSites.SiteID = tdCMSSites.SiteID", "tdCMSSiteGroupSites.SiteGroupID=" & lAbsoluteGroupID & " AND ShowInMenu=-1", "", "KeyOrder,SiteDesc", wfEnumDataSources.wfDataSourceDefault)
+                    rs = grsGetDBRecordset(oInfoInt.oClientInfo, "tdCMSSiteGroupSites.SiteID,SiteDesc,CheckRights", "tdCMSSiteGroupSites inner join tdCMSSites on tdCMSSiteGroupSites.SiteID = tdCMSSites.SiteID", "tdCMSSiteGroupSites.SiteGroupID=" & lAbsoluteGroupID & " AND ShowInMenu=-1", "", "KeyOrder,SiteDesc", wfEnumDataSources.wfDataSourceData)
                     ' This group ID also drives the edit link added at the end.
                     lGroupsAlternateFormatID = lAbsoluteGroupID
                 Else
-                    rs = grsGetDBRecordset(oInfoInt.oClientInfo, "tdCMSSiteGroupSites.SiteID,SiteDesc,CheckRights", "tdCMSSiteGroupSites inner join tdCMSSites on tdCMSSiteGroupSites.SiteID = tdCMSSites.SiteID", "tdCMSSiteGroupSites.SiteGroupID=" & oInfoInt.lGroupID & " AND ShowInMenu=-1", "", "KeyOrder,SiteDesc", wfEnumDataSources.wfDataSourceDefault)
-                    lGroupsAlternateFormatID = glGetDBValue(oInfoInt.oClientInfo, "SiteGroupID", "tdCMSSiteGroups", "SiteGroupTree=" & gsStr2Sql(sGroupsTree), 0, wfEnumDataSources.wfDataSourceDefault)
+                    rs = grsGetDBRecordset(oInfoInt.oClientInfo, "tdCMSSiteGroupSites.SiteID,SiteDesc,CheckRights", "tdCMSSiteGroupSites inner join tdCMSSites on tdCMSSiteGroupSites.SiteID = tdCMSSites.SiteID", "tdCMSSiteGroupSites.SiteGroupID=" & oInfoInt.lGroupID & " AND ShowInMenu=-1", "", "KeyOrder,SiteDesc", wfEnumDataSources.wfDataSourceData)
+                    lGroupsAlternateFormatID = glGetDBValue(oInfoInt.oClientInfo, "SiteGroupID", "tdCMSSiteGroups", "SiteGroupTree=" & gsStr2Sql(sGroupsTree), 0, wfEnumDataSources.wfDataSourceData)
                 End If
                 mcolCacheData.Add(rs, "ID" & lAbsoluteGroupID & "_" & oInfoInt.lGroupID, -1, -1)
                 mcolCacheModeGroupID.Add(lGroupsAlternateFormatID, "ID" & lAbsoluteGroupID & "_" & oInfoInt.lGroupID, -1, -1)
@@ -431,7 +431,7 @@ Public Class ListPage
 
                             End Try
 
-                            lSiteTypeClassID = glGetDBValue(oInfoInt.oClientInfo, "SiteTypeClassID", "tdCMSLayouts inner join tdCMSSiteTypes on tdCMSLayouts.SiteTypeID = tdCMSSiteTypes.SiteTypeID", "LayoutID = " & lListLayoutID, 0, wfEnumDataSources.wfDataSourceDefault)
+                            lSiteTypeClassID = glGetDBValue(oInfoInt.oClientInfo, "SiteTypeClassID", "tdCMSLayouts inner join tdCMSSiteTypes on tdCMSLayouts.SiteTypeID = tdCMSSiteTypes.SiteTypeID", "LayoutID = " & lListLayoutID, 0, wfEnumDataSources.wfDataSourceData)
 
                             ' FormMode_ is 2 for the row whose target value equals the current
                             ' status value, and 0 for every other row.
@@ -726,16 +726,16 @@ Public Class ListPage
             lContentID = mcolCacheContentID("ID_" & lContentTypeID & "_" & lSiteID & "_" & lGroupID)
         Catch ex As Exception
             If lSiteID <> 0 Then
-                lContentID = glGetDBValue(oInfo.oClientInfo, "ContentID", "tdCMSSiteContents", "SiteID=" & lSiteID & " AND ContentTypeID=" & lContentTypeID, 0, wfEnumDataSources.wfDataSourceDefault)
+                lContentID = glGetDBValue(oInfo.oClientInfo, "ContentID", "tdCMSSiteContents", "SiteID=" & lSiteID & " AND ContentTypeID=" & lContentTypeID, 0, wfEnumDataSources.wfDataSourceData)
             Else
-                lContentID = glGetDBValue(oInfo.oClientInfo, "ContentID", "tdCMSSiteGroupContents", "SiteGroupID=" & lGroupID & " AND ContentTypeID=" & lContentTypeID, 0, wfEnumDataSources.wfDataSourceDefault)
+                lContentID = glGetDBValue(oInfo.oClientInfo, "ContentID", "tdCMSSiteGroupContents", "SiteGroupID=" & lGroupID & " AND ContentTypeID=" & lContentTypeID, 0, wfEnumDataSources.wfDataSourceData)
             End If
 
             ' As a fallback, the ancestor groups are searched deepest first ("sitegrouptree
             ' desc"), and the first non-zero ContentID wins.
             If lContentID = 0 Then
                 sTree = msGetTreeClause(oInfo, lSiteID, lGroupID)
-                rs = grsGetDBRecordset(oInfo.oClientInfo, "ContentID", "tdCMSSitegroups inner join tdCMSSiteGroupContents on tdCMSSitegroups.sitegroupID = tdCMSSiteGroupContents.sitegroupID", sTree & " AND ContentTypeID=" & lContentTypeID, "", "sitegrouptree desc", wfEnumDataSources.wfDataSourceDefault)
+                rs = grsGetDBRecordset(oInfo.oClientInfo, "ContentID", "tdCMSSitegroups inner join tdCMSSiteGroupContents on tdCMSSitegroups.sitegroupID = tdCMSSiteGroupContents.sitegroupID", sTree & " AND ContentTypeID=" & lContentTypeID, "", "sitegrouptree desc", wfEnumDataSources.wfDataSourceData)
                 Do While rs.EOF = False And lContentID = 0
                     lContentID = rs.Fields("ContentID").lValue
                     rs.MoveNext()
@@ -761,9 +761,9 @@ Public Class ListPage
 
         'Tree bestimmen
         If lGroupID = 0 Then
-            sTree = gsGetDBValue(oInfo.oClientInfo, "SiteGroupTree", "tdCMSSites inner join tdCMSSiteGroups on tdCMSSites.MainSiteGroupID = tdCMSSiteGroups.SiteGroupID ", "SiteID=" & lSiteID, "", wfEnumDataSources.wfDataSourceDefault)
+            sTree = gsGetDBValue(oInfo.oClientInfo, "SiteGroupTree", "tdCMSSites inner join tdCMSSiteGroups on tdCMSSites.MainSiteGroupID = tdCMSSiteGroups.SiteGroupID ", "SiteID=" & lSiteID, "", wfEnumDataSources.wfDataSourceData)
         Else
-            sTree = gsGetDBValue(oInfo.oClientInfo, "SiteGroupTree", "tdCMSSiteGroups ", "SiteGroupID=" & lGroupID, "", wfEnumDataSources.wfDataSourceDefault)
+            sTree = gsGetDBValue(oInfo.oClientInfo, "SiteGroupTree", "tdCMSSiteGroups ", "SiteGroupID=" & lGroupID, "", wfEnumDataSources.wfDataSourceData)
         End If
 
         arrTree = Split(sTree, ".")

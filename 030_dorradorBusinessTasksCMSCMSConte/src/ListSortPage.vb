@@ -32,7 +32,7 @@ Public Class ListSortPage
 		Dim sSortDescImage As String
 
 		'Parameter aus der Datenbank laden
-		oRs = Sys.Data.DataMethods.grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tdCMSListSort", "ContentID=" & Sys.Tools.DataTypeFunctions.gsCStr(lContentID), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceClient)
+		oRs = Sys.Data.DataMethods.grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tdCMSListSort", "ContentID=" & Sys.Tools.DataTypeFunctions.gsCStr(lContentID), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 
 		' With no configuration row for this content, nothing is rendered and no script include is
@@ -80,8 +80,8 @@ Public Class ListSortPage
         If oCMSInfo.oCMSInfos.sProp("SortList_" & oReplacements.sProp("LayoutID", ""), "").Length = 0 Then
 			'Ausgangssortierung
 			Dim sSortOrder As String = String.Empty
-			Dim nDataview As Integer = Sys.Data.DataMethods.glGetDBValue(oCMSInfo.oClientInfo, "DataView", "tdCMSLayouts INNER JOIN tdCMSDataViews ON tdCMSLayouts.SiteTypeID=tdCMSDataViews.SiteTypeID", "tdCMSLayouts.LayoutID=" & oReplacements.sProp("LayoutID", ""), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceClient)
-			sSortOrder = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "OrderField", "tsUserDataviews", "UserDataViewID=" & nDataview, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceClient)
+			Dim nDataview As Integer = Sys.Data.DataMethods.glGetDBValue(oCMSInfo.oClientInfo, "DataView", "tdCMSLayouts INNER JOIN tdCMSDataViews ON tdCMSLayouts.SiteTypeID=tdCMSDataViews.SiteTypeID", "tdCMSLayouts.LayoutID=" & oReplacements.sProp("LayoutID", ""), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+			sSortOrder = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "OrderField", "tsUserDataviews", "UserDataViewID=" & nDataview, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 			If sSortOrder.Length > 0 Then
 				oCMSInfo.oCMSInfos.Prop("SortList_" & oReplacements.sProp("LayoutID", "")) = sSortOrder
 			End If
@@ -156,20 +156,20 @@ Public Class ListSortPage
 	Private Function mbGetContentImages(ByVal oCMSInfo As FrontendApp.CMS.ASPCMS.ASPCMSInfo, ByVal lContentID As Integer, ByRef sDefaultImage As String, ByRef sSortAscImage As String, ByRef sSortDescImage As String) As Boolean
 		Dim sWhere As String = " AND ContentID=" & lContentID & " AND ShowLanguage=" & Sys.Data.DataTools.gsStr2Sql(oCMSInfo.sLanguage)
 
-		sDefaultImage = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=0" & sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceClient)
-		sSortAscImage = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=5" & sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceClient)
-		sSortDescImage = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=6" & sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceClient)
+		sDefaultImage = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=0" & sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+		sSortAscImage = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=5" & sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+		sSortDescImage = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=6" & sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 		If (oCMSInfo.sLanguageInternal <> oCMSInfo.sLanguage) Then
 			sWhere = " AND ContentID=" & lContentID & " AND ShowLanguage=" & Sys.Data.DataTools.gsStr2Sql(oCMSInfo.sLanguageInternal)
 			If (sDefaultImage.Length = 0) Then
-				sDefaultImage = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=0" & sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceClient)
+				sDefaultImage = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=0" & sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 			End If
 			If (sSortAscImage.Length = 0) Then
-				sSortAscImage = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=5" & sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceClient)
+				sSortAscImage = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=5" & sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 			End If
 			If (sSortDescImage.Length = 0) Then
-				sSortDescImage = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=6" & sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceClient)
+				sSortDescImage = Sys.Data.DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", "UseType=6" & sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 			End If
 		End If
 

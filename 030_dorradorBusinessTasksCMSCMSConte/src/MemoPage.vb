@@ -57,7 +57,7 @@ Public Class MemoPage
 		Try
 			oCMSInfo = CType(oInfo, FrontendApp.CMS.ASPCMS.ASPCMSInfo)
 
-			oContents = Sys.Data.DataMethods.grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tdCMSTextAreas left outer join tdCMSSiteTypeFields on tdCMSTextAreas.SiteTypeFieldID=tdCMSSiteTypeFields.SiteTypeFieldID", "ContentID=" & CStr(lContentID), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceClient)
+			oContents = Sys.Data.DataMethods.grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tdCMSTextAreas left outer join tdCMSSiteTypeFields on tdCMSTextAreas.SiteTypeFieldID=tdCMSSiteTypeFields.SiteTypeFieldID", "ContentID=" & CStr(lContentID), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 			' With no row, every setting stays empty and a bare TEXTAREA is still emitted.
 			If Not oContents.EOF Then
 				sContentName = oContents.Fields("InternalName").sValue

@@ -116,7 +116,7 @@ Public Class MenuPage
                 oRS = CType(mcolCacheData.Item("ID" & lContentID), Recordset)
             Catch objException As Exception
                 ' Menu aus DB holen
-                oRS = grsGetDBRecordset(oPortalInfo.oClientInfo, "*", "tdCMSMenu", "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                oRS = grsGetDBRecordset(oPortalInfo.oClientInfo, "*", "tdCMSMenu", "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDataSourceData)
                 mcolCacheData.Add(oRS, "ID" & lContentID, -1, -1)
             End Try
 
@@ -159,7 +159,7 @@ Public Class MenuPage
             End If
 
             ' Rubrikstruktur holen
-            oFieldsRS = grsGetDBRecordset(oPortalInfo.oClientInfo, "*", "tsEntities", "EntityName=" & gsStr2Sql(sSiteGroupTree), "", "", wfEnumDataSources.wfDataSourceDevelop)
+            oFieldsRS = grsGetDBRecordset(oPortalInfo.oClientInfo, "*", "tsEntities", "EntityName=" & gsStr2Sql(sSiteGroupTree), "", "", wfEnumDataSources.wfDataSourceData)
             sTable = oFieldsRS("DBTableName").sValue
             sTreeField = oFieldsRS("GroupTreeField").sValue
             sDBIndexField = oFieldsRS("DBIndexField").sValue
@@ -186,7 +186,7 @@ Public Class MenuPage
                 Else
                     ' lAbsoluteGroup=Kennzahl
                     sTempSiteGroupTree = oPortalInfo.oCMSInfos.sProp("temp_Tree_" & sSiteGroupTree, "")
-                    lAbsoluteGroup = glGetDBValue(oPortalInfo.oClientInfo, sDBIndexField, sTable, sTreeField & " = " & gsStr2Sql(sTempSiteGroupTree), 0, wfEnumDataSources.wfDataSourceDefault)
+                    lAbsoluteGroup = glGetDBValue(oPortalInfo.oClientInfo, sDBIndexField, sTable, sTreeField & " = " & gsStr2Sql(sTempSiteGroupTree), 0, wfEnumDataSources.wfDataSourceData)
                 End If
             End If
 
@@ -201,7 +201,7 @@ Public Class MenuPage
                     ' With an absolute group, its tree is read from the table. Otherwise the
                     ' tree is the page's group tree (for site groups) or temp_Tree_<entity>,
                     ' and the group ID is looked up from it, giving 0 when not found.
-                    sTempSiteGroupTree = gsGetDBValue(oPortalInfo.oClientInfo, sTreeField, sTable, sDBIndexField & " = " & lAbsoluteGroup, "", wfEnumDataSources.wfDataSourceDefault)
+                    sTempSiteGroupTree = gsGetDBValue(oPortalInfo.oClientInfo, sTreeField, sTable, sDBIndexField & " = " & lAbsoluteGroup, "", wfEnumDataSources.wfDataSourceData)
                     lGroupID = lAbsoluteGroup
                 Else
                     If sSiteGroupTree = "CMSSiteGroups" Then
@@ -209,7 +209,7 @@ Public Class MenuPage
                     Else
                         sTempSiteGroupTree = oPortalInfo.oCMSInfos.sProp("temp_Tree_" & sSiteGroupTree, "")
                     End If
-                    lGroupID = glGetDBValue(oPortalInfo.oClientInfo, sDBIndexField, sTable, sTreeField & " = " & gsStr2Sql(sTempSiteGroupTree), 0, wfEnumDataSources.wfDataSourceDefault)
+                    lGroupID = glGetDBValue(oPortalInfo.oClientInfo, sDBIndexField, sTable, sTreeField & " = " & gsStr2Sql(sTempSiteGroupTree), 0, wfEnumDataSources.wfDataSourceData)
                 End If
 
                 ' Cachen
@@ -237,7 +237,7 @@ Public Class MenuPage
             ' Hauptmenü = Rubrikmenü
             If bShowGroups Then
 
-                lSiteTypeClassID = glGetDBValue(oPortalInfo.oClientInfo, "SiteTypeClassID", "tdCMSLayouts inner join tdCMSSiteTypes on tdCMSLayouts.SiteTypeID = tdCMSSiteTypes.SiteTypeID", "LayoutID = " & lGroupLayoutID, 0, wfEnumDataSources.wfDataSourceDefault)
+                lSiteTypeClassID = glGetDBValue(oPortalInfo.oClientInfo, "SiteTypeClassID", "tdCMSLayouts inner join tdCMSSiteTypes on tdCMSLayouts.SiteTypeID = tdCMSSiteTypes.SiteTypeID", "LayoutID = " & lGroupLayoutID, 0, wfEnumDataSources.wfDataSourceData)
 
                 If sSiteGroupTree = "CMSSiteGroups" Then
                     sShowInMenu = " AND ShowInMenu = -1"
@@ -254,7 +254,7 @@ Public Class MenuPage
                 ' selected. With parent tree "P" the pattern is "P____.", so "0001." matches
                 ' "0001.0004." but not "0001.0004.0002.". Rows come back ordered by the tree
                 ' field.
-                oRS = grsGetDBRecordset(oPortalInfo.oClientInfo, sDBIndexField & "," & sExternalIDField & "," & sTreeField & "," & sKeyOrderField & "," & sDescField & sAddField, sTable, sTreeField & " like " & gsStr2Sql(sTempSiteGroupTree & "____.") & sShowInMenu, "", sTreeField, wfEnumDataSources.wfDataSourceDefault)
+                oRS = grsGetDBRecordset(oPortalInfo.oClientInfo, sDBIndexField & "," & sExternalIDField & "," & sTreeField & "," & sKeyOrderField & "," & sDescField & sAddField, sTable, sTreeField & " like " & gsStr2Sql(sTempSiteGroupTree & "____.") & sShowInMenu, "", sTreeField, wfEnumDataSources.wfDataSourceData)
 
                 Do While Not oRS.EOF
 
@@ -422,7 +422,7 @@ Public Class MenuPage
                             ' => da andernfalls im entsprechenden Bereich .Net
                             ' die Funktion gsTranslatePortal aufgerufen wird
                             If sSiteGroupTree = "ProductCatalogs" And Not oPortalInfo.sLanguage = oPortalInfo.sLanguageInternal Then
-                                sDescMain = gsGetDBValue(oPortalInfo.oClientInfo, "CatalogDesc", "tdProductCatalogDesc", "CatalogID= " & oRS.Fields(sDBIndexField).lValue & " and Language=" & gsStr2Sql(oPortalInfo.sLanguage), oRS.Fields(sExternalIDField).sValue, wfEnumDataSources.wfDataSourceDefault)
+                                sDescMain = gsGetDBValue(oPortalInfo.oClientInfo, "CatalogDesc", "tdProductCatalogDesc", "CatalogID= " & oRS.Fields(sDBIndexField).lValue & " and Language=" & gsStr2Sql(oPortalInfo.sLanguage), oRS.Fields(sExternalIDField).sValue, wfEnumDataSources.wfDataSourceData)
                                 sLayout = Replace(sLayout, "$SiteGroupDesc$", gsGetLink(oPortalInfo, sDescMain, lTargetSiteID, lTargetSiteGroupID, lMenuFormatID), True)
                                 sLayout = Replace(sLayout, "$SiteGroupDescLong$", gsGetLink(oPortalInfo, sDescMain, lTargetSiteID, lTargetSiteGroupID, lMenuFormatID), True)
                             Else
@@ -506,7 +506,7 @@ Public Class MenuPage
                 If lGroupID = oPortalInfo.lCurrentGroupID Or lAbsoluteGroup <> 0 Then
 
                     ' erben von Site-Layout ?
-                    lSiteTypeClassID = glGetDBValue(oPortalInfo.oClientInfo, "SiteTypeClassID", "tdCMSLayouts inner join tdCMSSiteTypes on tdCMSLayouts.SiteTypeID = tdCMSSiteTypes.SiteTypeID", "LayoutID = " & lSiteLayoutID, 0, wfEnumDataSources.wfDataSourceDefault)
+                    lSiteTypeClassID = glGetDBValue(oPortalInfo.oClientInfo, "SiteTypeClassID", "tdCMSLayouts inner join tdCMSSiteTypes on tdCMSLayouts.SiteTypeID = tdCMSSiteTypes.SiteTypeID", "LayoutID = " & lSiteLayoutID, 0, wfEnumDataSources.wfDataSourceData)
 
                     If lAbsoluteGroup <> 0 Then
                         ' falls vorhanden, die absolute Gruppe verwenden
@@ -521,7 +521,7 @@ Public Class MenuPage
                         oRS = CType(mcolCacheSiteGroupData.Item("ID" & lSearchID), Recordset)
                     Catch exit1 As Exception
                         ' Sites aus DB holen
-                        oRS = grsGetDBRecordset(oPortalInfo.oClientInfo, "tdCMSSiteGroupSites.SiteID,SiteDesc,CheckRights", "tdCMSSiteGroupSites inner join tdCMSSites on tdCMSSiteGroupSites.SiteID = tdCMSSites.SiteID", "tdCMSSiteGroupSites.SiteGroupID=" & lSearchID & " AND ShowInMenu=-1", "", "KeyOrder,SiteDesc", wfEnumDataSources.wfDataSourceDefault)
+                        oRS = grsGetDBRecordset(oPortalInfo.oClientInfo, "tdCMSSiteGroupSites.SiteID,SiteDesc,CheckRights", "tdCMSSiteGroupSites inner join tdCMSSites on tdCMSSiteGroupSites.SiteID = tdCMSSites.SiteID", "tdCMSSiteGroupSites.SiteGroupID=" & lSearchID & " AND ShowInMenu=-1", "", "KeyOrder,SiteDesc", wfEnumDataSources.wfDataSourceData)
                         mcolCacheSiteGroupData.Add(oRS, "ID" & lSearchID, -1, -1)
                     End Try
 

@@ -32,7 +32,7 @@ Public Class SQLPage
                                     "ContentID=" & lContentID, _
                                     "", _
                                     "", _
-                                    wfEnumDataSources.dsClientData)
+                                    wfEnumDataSources.wfDataSourceData)
 
             'Inhalt direkt haben
             If Not oRSsql.EOF Then
@@ -77,7 +77,7 @@ Public Class SQLPage
                                             "0=1", _
                                             "", _
                                             "", _
-                                            wfEnumDataSources.dsClientData)
+                                            wfEnumDataSources.wfDataSourceData)
                     sWhereAdd = oCMSInfo.oCMSInfos.sProp("Status_" & lSQLTableFieldsClauseStatus)
                     'Typ validieren
                     Select Case oRSsql.Fields(0).Type
@@ -101,7 +101,7 @@ Public Class SQLPage
                                         sSelectTable, _
                                         sWhereAdd, _
                                         "", _
-                                        wfEnumDataSources.dsClientData)
+                                        wfEnumDataSources.wfDataSourceData)
 
                 If String.IsNullOrEmpty(sResult) AndAlso _
                     Not String.IsNullOrEmpty(sDefaultValue) Then

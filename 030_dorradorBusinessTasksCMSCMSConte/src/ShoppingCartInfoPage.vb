@@ -31,7 +31,7 @@ Public Class ShoppingCartInfoPage
                                             "ContentID=" & DataTypeFunctions.gsCStr(lContentID), _
                                             "", _
                                             "", _
-                                            PublicEnums.wfEnumDataSources.dsClientData)
+                                            PublicEnums.wfEnumDataSources.wfDataSourceData)
             If Not oRSshoppingContent.EOF Then
                 If Not DynamicObjectTools.gbInit(oShoppingCart, oRSshoppingContent) Then
                     Throw New System.Exception
@@ -70,7 +70,7 @@ Public Class ShoppingCartInfoPage
             lCustomer = ShoppingCartFunctions.glGetCustomerID(oCMSInfo.oClientInfo)
             oShoppingCart.Prop("CurrSign") = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, _
                 "CurrSign", "tdCurrencies cr INNER JOIN tdCustomers c ON c.CurrencyUnit=cr.CurrUnit", _
-                "c.CustomerID=" & lCustomer, "", PublicEnums.wfEnumDataSources.dsClientData)
+                "c.CustomerID=" & lCustomer, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 
             ''HTML Ausgabe vornehmen

@@ -31,7 +31,7 @@ Public Class TabPage
                                 "ContentID=" & DataTypeFunctions.gsCStr(lContentID), _
                                 "", _
                                 "", _
-                                wfEnumDataSources.dsClientData)
+                                wfEnumDataSources.wfDataSourceData)
         If Not DynamicObjectTools.gbInit(oTab, oRSTab) Then
             Throw New System.Exception
         End If
@@ -96,7 +96,7 @@ Public Class TabPage
 
         oRSRegister = DataMethods.gfrsGetFastRecordset(oCMSInfo.oClientInfo, _
                         "PosID,TabDesc,LayoutID,Submit", "tdCMSTabRegisters", "IsHidden=0 AND ContentID=" & lContentID, _
-                        String.Empty, "PosID", wfEnumDataSources.dsClientData)
+                        String.Empty, "PosID", wfEnumDataSources.wfDataSourceData)
 
         If oRSRegister.EOF Then
             Return "<TR><TD>" & ASPCMSFunctions.gsTranslatePortal(oCMSInfo, "keine Tabregister", lContentID) & "</TD></TR></TABLE>"
@@ -206,18 +206,18 @@ Public Class TabPage
                 " AND ShowLanguage=" & DataTools.gsStr2Sql(oCMSInfo.sLanguage)
         If bIsSelected = False Then
             sImage = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", _
-            "UseType=0" & sSelect, "", wfEnumDataSources.dsClientData)
+            "UseType=0" & sSelect, "", wfEnumDataSources.wfDataSourceData)
         Else
             sImage = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", _
-            "UseType=2" & sSelect, "", wfEnumDataSources.dsClientData)
+            "UseType=2" & sSelect, "", wfEnumDataSources.wfDataSourceData)
             If sImage.Length = 0 Then
                 sImage = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", _
-                "UseType=0" & sSelect, "", wfEnumDataSources.dsClientData)
+                "UseType=0" & sSelect, "", wfEnumDataSources.wfDataSourceData)
             End If
         End If
 
         sSeparatorImage = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", _
-        "UseType=4" & sSelect, "", wfEnumDataSources.dsClientData)
+        "UseType=4" & sSelect, "", wfEnumDataSources.wfDataSourceData)
 
         If oCMSInfo.sLanguageInternal <> oCMSInfo.sLanguage Then
 
@@ -229,20 +229,20 @@ Public Class TabPage
 
                 If bIsSelected = False Then
                     sImage = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", _
-                    "UseType=0" & sSelect, "", wfEnumDataSources.dsClientData)
+                    "UseType=0" & sSelect, "", wfEnumDataSources.wfDataSourceData)
                 Else
                     sImage = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", _
-                    "UseType=2" & sSelect, "", wfEnumDataSources.dsClientData)
+                    "UseType=2" & sSelect, "", wfEnumDataSources.wfDataSourceData)
                     If sImage.Length = 0 Then
                         sImage = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", _
-                        "UseType=0" & sSelect, "", wfEnumDataSources.dsClientData)
+                        "UseType=0" & sSelect, "", wfEnumDataSources.wfDataSourceData)
                     End If
                 End If
             End If
 
             If sSeparatorImage.Length = 0 Then
                 sSeparatorImage = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Image", "tdCMSImages", _
-                "UseType=4" & sSelect, "", wfEnumDataSources.dsClientData)
+                "UseType=4" & sSelect, "", wfEnumDataSources.wfDataSourceData)
             End If
         End If
 

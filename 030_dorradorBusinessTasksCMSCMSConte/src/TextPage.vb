@@ -29,7 +29,7 @@ Public Class TextPage
 
 			rs = DataMethods.gfrsGetFastRecordset(oCMSInfo.oClientInfo, _
 			"Memo,FormatID", "tdCMSMemos", "ContentID=" & lContentID _
-			& " AND ShowLanguage=" & DataTools.gsStr2Sql(oCMSInfo.sLanguage), "", "", wfEnumDataSources.wfDBData)
+			& " AND ShowLanguage=" & DataTools.gsStr2Sql(oCMSInfo.sLanguage), "", "", wfEnumDataSources.wfDataSourceData)
 
 			' Only the first matching row is read. With no row the text stays empty and the
 			' format ID stays 0.
@@ -45,7 +45,7 @@ Public Class TextPage
 			If String.IsNullOrEmpty(sContent) AndAlso oCMSInfo.sLanguage <> oCMSInfo.sLanguageInternal Then
 
 				sContent = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, "Memo", "tdCMSMemos", "ContentID=" & lContentID _
-				& " AND ShowLanguage=" & DataTools.gsStr2Sql(oCMSInfo.sLanguageInternal), "", wfEnumDataSources.wfDBData)
+				& " AND ShowLanguage=" & DataTools.gsStr2Sql(oCMSInfo.sLanguageInternal), "", wfEnumDataSources.wfDataSourceData)
 
 			End If
 

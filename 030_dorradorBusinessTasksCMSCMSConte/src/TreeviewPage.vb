@@ -51,7 +51,7 @@ Public Class TreeviewPage
 		Try
 			oCMSInfo = DirectCast(oInfo, ASPCMSInfo)
 
-			rs = DataMethods.grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tdCMSTreeview", "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDBData)
+			rs = DataMethods.grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tdCMSTreeview", "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDataSourceData)
 			If Not rs.EOF Then
 				sTreeTable = rs.Fields("TreeSource").sValue
 				sTreeIDField = rs.Fields("TreeType").sValue
@@ -106,7 +106,7 @@ Public Class TreeviewPage
 
 					If sTreeChosenNameValue <> "" Then
 
-						msMainTree = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, msTreeField, msEntityTable, sTreeChosenNameValue, "", wfEnumDataSources.wfDBData)
+						msMainTree = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, msTreeField, msEntityTable, sTreeChosenNameValue, "", wfEnumDataSources.wfDataSourceData)
 
 					End If
 
@@ -245,7 +245,7 @@ Public Class TreeviewPage
 	Private Function mbInitTableValues(ByVal oCMSInfo As ASPCMSInfo, ByVal sEntity As String) As Boolean
 		Dim rs As Recordset
 
-		rs = DataMethods.grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tsEntities", "EntityName=" & DataTools.gsStr2Sql(sEntity), "", "", wfEnumDataSources.wfCacheData)
+		rs = DataMethods.grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tsEntities", "EntityName=" & DataTools.gsStr2Sql(sEntity), "", "", wfEnumDataSources.wfDataSourceData)
 		If rs.EOF Then
 			Return False
 		Else
@@ -278,13 +278,13 @@ Public Class TreeviewPage
 		Dim sFilter As String, sValue As String, sDescription As String = "", sTag As String, sTreeTag As String
 
 		sFilter = msTreeField & " Like " & DataTools.gsStr2Sql(sParentTree & "____.")
-		rs = DataMethods.grsGetDBRecordset(oCMSInfo.oClientInfo, msTreeField & " AS GroupTree," & msNameField & " AS GroupName," & msDescField & " AS GroupDesc", msEntityTable, sFilter, "", msTreeField, wfEnumDataSources.wfDBData)
+		rs = DataMethods.grsGetDBRecordset(oCMSInfo.oClientInfo, msTreeField & " AS GroupTree," & msNameField & " AS GroupName," & msDescField & " AS GroupDesc", msEntityTable, sFilter, "", msTreeField, wfEnumDataSources.wfDataSourceData)
 		sTag = oCMSInfo.oFormat.sGetFormat(oCMSInfo, oCMSInfo.lCurrentFormatID)
 
 		Do While Not rs.EOF
 			bHasChilds = False
 			' One count query per node decides whether it shows as expandable.
-			If DataMethods.glGetDBCount(oCMSInfo.oClientInfo, msEntityTable, msTreeField & " Like " & DataTools.gsStr2Sql(rs("GroupTree").sValue & "____."), "*", wfEnumDataSources.wfDBData) > 0 Then bHasChilds = True
+			If DataMethods.glGetDBCount(oCMSInfo.oClientInfo, msEntityTable, msTreeField & " Like " & DataTools.gsStr2Sql(rs("GroupTree").sValue & "____."), "*", wfEnumDataSources.wfDataSourceData) > 0 Then bHasChilds = True
 			sValue = rs("GroupName").sValue
 			sDescription = ""
 			If sTag <> "" Then sDescription = "<FONT " & sTag & " >"

@@ -50,7 +50,7 @@ Public Class Breadcrumbs
                 lCurrentSiteID = .lCurrentSiteID
                 lDefaultFormatID = .lCurrentFormatID
                 sSGTree = .sGroupTree
-                sRecordset = DataMethods.grsGetDBRecordset(.oClientInfo, "*", "tdCMSBreadCrumbs", "ContentID=" & lContentID, "", "", wfEnumDataSources.enuDBRead)
+                sRecordset = DataMethods.grsGetDBRecordset(.oClientInfo, "*", "tdCMSBreadCrumbs", "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDataSourceData)
                 If Not sRecordset.EOF Then
                     sDelParentSGL = sRecordset("DelimiterString").sValue
                     lLayoutID = sRecordset("LayoutID").lValue
@@ -62,7 +62,7 @@ Public Class Breadcrumbs
                     lFormatID = sRecordset("FormatID").lValue
                 End If
                 If lFormatID <> 0 Then .lCurrentFormatID = lFormatID
-                If lStartLevel <> 0 Then sStartSiteGroupTree = DataMethods.gsGetDBValue(.oClientInfo, "SiteGroupTree", "tdCMSSiteGroups", "SiteGroupID=" & lStartLevel, "", wfEnumDataSources.enuDBRead)
+                If lStartLevel <> 0 Then sStartSiteGroupTree = DataMethods.gsGetDBValue(.oClientInfo, "SiteGroupTree", "tdCMSSiteGroups", "SiteGroupID=" & lStartLevel, "", wfEnumDataSources.wfDataSourceData)
                 If lDelimiterLayoutID <> 0 Then
                     sDelLinkSGL = .oDesign.sGetDesign(oCMSInfo, lDelimiterLayoutID, .lCurrentFormatID, True)
                     Call mGetTRInfo(sDelLinkSGL, "", "")
@@ -73,7 +73,7 @@ Public Class Breadcrumbs
                 sTRStart = "<TR>"
                 sTREnd = "</TR>"
                 sBreadCrumbItem = "<TD>$SiteGroupDesc$</TD>"
-                If lLayoutID > 0 Then lFormMode = DataMethods.glGetDBValue(.oClientInfo, "SiteTypeClassID", "tdCMSLayouts inner join tdCMSSiteTypes on tdCMSLayouts.SiteTypeID = tdCMSSiteTypes.SiteTypeID", "LayoutID = " & lLayoutID, 0, wfEnumDataSources.enuDBRead)
+                If lLayoutID > 0 Then lFormMode = DataMethods.glGetDBValue(.oClientInfo, "SiteTypeClassID", "tdCMSLayouts inner join tdCMSSiteTypes on tdCMSLayouts.SiteTypeID = tdCMSSiteTypes.SiteTypeID", "LayoutID = " & lLayoutID, 0, wfEnumDataSources.wfDataSourceData)
                 ' The group tree ends with a dot, so the last split element is empty and is
                 ' skipped. For example, "1.5.9." builds the prefixes "1.", "1.5." and "1.5.9.".
                 sDelimiter = Split(.sGroupTree, ".")
@@ -91,7 +91,7 @@ Public Class Breadcrumbs
                     End If
                     sSQL = "SiteGroupTree=" & gsStr2Sql(sSGTreeTemp)
                     If sRecordset.EOF Then Continue For
-                    sRecordset = DataMethods.grsGetDBRecordset(.oClientInfo, "SiteGroupDesc,SitegroupID,SiteGroupTree", "tdCMSSiteGroups", sSQL, "", "", wfEnumDataSources.enuDBRead)
+                    sRecordset = DataMethods.grsGetDBRecordset(.oClientInfo, "SiteGroupDesc,SitegroupID,SiteGroupTree", "tdCMSSiteGroups", sSQL, "", "", wfEnumDataSources.wfDataSourceData)
                     ' Mode 2 marks the page's own group when no site is selected, and mode 1 marks
                     ' an ancestor. The layout is rendered again so it picks up that mode.
                     If Not lFormMode = 0 Then
@@ -135,9 +135,9 @@ Public Class Breadcrumbs
                     sLinkCode = sBreadCrumbItem
                     ' Adds a delimiter before the page only if group items were already written.
                     If sBreadCrumbItems.sString.Length > 0 Then sBreadCrumbItems.bAppend(sDelLinkSGL)
-                    sRecordset = DataMethods.grsGetDBRecordset(.oClientInfo, "SiteDesc,SiteID,MainSiteGroupID", "tdCMSSites", "SiteID=" & .lCurrentSiteID, "", "", wfEnumDataSources.enuDBRead)
+                    sRecordset = DataMethods.grsGetDBRecordset(.oClientInfo, "SiteDesc,SiteID,MainSiteGroupID", "tdCMSSites", "SiteID=" & .lCurrentSiteID, "", "", wfEnumDataSources.wfDataSourceData)
                     If Not sRecordset.EOF Then
-                        sSGTreeTemp = DataMethods.gsGetDBValue(.oClientInfo, "SiteGroupTree", "tdCMSSiteGroups", "SiteGroupID=" & sRecordset("MainSiteGroupID").lValue, "", wfEnumDataSources.enuDBRead)
+                        sSGTreeTemp = DataMethods.gsGetDBValue(.oClientInfo, "SiteGroupTree", "tdCMSSiteGroups", "SiteGroupID=" & sRecordset("MainSiteGroupID").lValue, "", wfEnumDataSources.wfDataSourceData)
                         ' An empty start tree matches every site, because Mid with length 0
                         ' returns "".
                         If Not (sSGTreeTemp.Length < sStartSiteGroupTree.Length OrElse Mid(sSGTreeTemp, 1, sStartSiteGroupTree.Length) <> sStartSiteGroupTree) Then

@@ -38,7 +38,7 @@ Public Class Map24Link
 
             loResult = New FastString
 
-            loRs_CMSContent = grsGetDBRecordset(loInfo.oClientInfo, "*", "tdCMSLinkRoutes", "ContentID=" & lContentID, , , wfEnumDataSources.wfSystem)
+            loRs_CMSContent = grsGetDBRecordset(loInfo.oClientInfo, "*", "tdCMSLinkRoutes", "ContentID=" & lContentID, , , wfEnumDataSources.wfDataSourceData)
 
             ' Without a tdCMSLinkRoutes row for this content, nothing is rendered.
             If Not loRs_CMSContent.EOF Then
@@ -226,11 +226,11 @@ Public Class PageNavigation
         Dim lCurrentPage As Integer
         Dim lPageCount As Integer
         Dim sOnChange As String
-        loRs = grsGetDBRecordset(loInfo.oClientInfo, "*", "tdCMSPageNavigations", "ContentID=" & lContentID, "", "", wfEnumDataSources.wfSystem)
+        loRs = grsGetDBRecordset(loInfo.oClientInfo, "*", "tdCMSPageNavigations", "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDataSourceData)
         ' Without a tdCMSPageNavigations row for this content, nothing is rendered.
         If loRs.EOF Then Return String.Empty
         ' If the layout is not found, SiteTypeID is 0, and the keys and field names end in 0.
-        lSiteTypeID = glGetDBValue(loInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts", "LayoutID=" & loRs.Fields("LayoutID").sValue, 0, wfEnumDataSources.wfSystem)
+        lSiteTypeID = glGetDBValue(loInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts", "LayoutID=" & loRs.Fields("LayoutID").sValue, 0, wfEnumDataSources.wfDataSourceData)
         ' Paging state is kept per site type, so lists of different site types page
         ' independently.
         lPageCount = loInfo.oCMSInfos.lProp("List_Pages_" & lSiteTypeID, 1)

@@ -32,7 +32,7 @@ Public Class PayPal
                                             "ContentID=" & gsCStr(lContentID), _
                                             "", _
                                             "", _
-                                            wfEnumDataSources.ReadFromDB)
+                                            wfEnumDataSources.wfDataSourceData)
         If oRs.EOF Then
             Return String.Empty
         End If
@@ -198,13 +198,13 @@ Public Class PayPal
                                                 "tdCustomers", _
                                                 "CustomerID=" & oOrder.oMember.sProp("CustomerID", ""), _
                                                 "", _
-                                                wfEnumDataSources.ReadFromDB)
+                                                wfEnumDataSources.wfDataSourceData)
         bPriceType = CBool(DataMethods.glGetDBValue(oCMSInfo.oClientInfo, _
                                                     "PriceType", _
                                                     "tdCustomers", _
                                                     "CustomerID=" & oOrder.oMember.sProp("CustomerID", ""), _
                                                     0, _
-                                                    wfEnumDataSources.ReadFromDB))
+                                                    wfEnumDataSources.wfDataSourceData))
 
         ' The gross order total is sent, so tax is already included in the single amount.
         cPrice = oOrder.oMember.cProp("OrderSumGross", 0)
@@ -250,7 +250,7 @@ Public Class PayPal
                                                   "tdCMSImages", _
                                                   "UseType=0 AND ContentID=" & lContentID & " AND ShowLanguage=" & DataTools.gsStr2Sql(oCMSInfo.sLanguage), _
                                                   "", _
-                                                  wfEnumDataSources.ReadFromDB)
+                                                  wfEnumDataSources.wfDataSourceData)
 
         ' Falls back to the internal language only when the display language has no button
         ' image.
@@ -260,7 +260,7 @@ Public Class PayPal
                                                                  "tdCMSImages", _
                                                                  "UseType=0 AND ContentID=" & lContentID & " AND ShowLanguage=" & DataTools.gsStr2Sql(oCMSInfo.sLanguageInternal), _
                                                                  "", _
-                                                                 wfEnumDataSources.ReadFromDB)
+                                                                 wfEnumDataSources.wfDataSourceData)
         End If
 
         ' A hover image is looked up only once a normal button image has been found.
@@ -270,14 +270,14 @@ Public Class PayPal
                                                   "tdCMSImages", _
                                                   "UseType=1 AND ContentID=" & lContentID & " AND ShowLanguage=" & DataTools.gsStr2Sql(oCMSInfo.sLanguage), _
                                                   "", _
-                                                  wfEnumDataSources.ReadFromDB)
+                                                  wfEnumDataSources.wfDataSourceData)
             If String.IsNullOrEmpty(sImageOver) AndAlso oCMSInfo.sLanguageInternal <> oCMSInfo.sLanguage Then
                 sImageOver = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, _
                                                                      "Image", _
                                                                      "tdCMSImages", _
                                                                      "UseType=1 AND ContentID=" & lContentID & " AND ShowLanguage=" & DataTools.gsStr2Sql(oCMSInfo.sLanguageInternal), _
                                                                      "", _
-                                                                     wfEnumDataSources.ReadFromDB)
+                                                                     wfEnumDataSources.wfDataSourceData)
             End If
         End If
 
@@ -343,13 +343,13 @@ Public Class PayPal
                                              "tdCustomers", _
                                              "CustomerID=" & oOrder.oMember.sProp("CustomerID", ""), _
                                              "", _
-                                             wfEnumDataSources.ReadFromDB)
+                                             wfEnumDataSources.wfDataSourceData)
         bPriceType = CBool(DataMethods.glGetDBValue(oCMSInfo.oClientInfo, _
                                                     "PriceType", _
                                                     "tdCustomers", _
                                                     "CustomerID=" & oOrder.oMember.sProp("CustomerID", ""), _
                                                     0, _
-                                                    wfEnumDataSources.ReadFromDB))
+                                                    wfEnumDataSources.wfDataSourceData))
 
         ' An empty display language falls back to the internal language for the description
         ' join.
@@ -365,7 +365,7 @@ Public Class PayPal
                                                "p.ProductID=" & oPos.oMember.sProp("ProductID", ""), _
                                                "", _
                                                "", _
-                                               wfEnumDataSources.ReadFromDB)
+                                               wfEnumDataSources.wfDataSourceData)
 
         ' Column order is 0 ProductNumber, 1 product Name1, 2 WebDescription, 3
         ' language-specific Name1. The web description wins and is translated. Next comes the

@@ -39,7 +39,7 @@ Public Class ProductAvailability
                                             "ContentID=" & gsCStr(lContentID), _
                                             "", _
                                             "", _
-                                            wfEnumDataSources.ReadFromDB)
+                                            wfEnumDataSources.wfDataSourceData)
         If oRs.EOF Then
             Return String.Empty
         End If
@@ -163,7 +163,7 @@ Public Class ProductAvailability
 
         sImage = DataMethods.gsGetDBValueCache(oCMSInfo.oClientInfo, "Image", _
                                                "tdCMSImages", "UseType=" & lImageCode & sSQLWhere, _
-                                               "", wfEnumDataSources.ReadFromDB)
+                                               "", wfEnumDataSources.wfDataSourceData)
 
         ' The internal language is tried only when it differs from the display language and
         ' the first lookup found nothing.
@@ -173,7 +173,7 @@ Public Class ProductAvailability
             If sImage.Length = 0 Then
                 sImage = DataMethods.gsGetDBValueCache(oCMSInfo.oClientInfo, "Image", _
                                                        "tdCMSImages", "UseType=" & lImageCode & sSQLWhere, _
-                                                       "", wfEnumDataSources.ReadFromDB)
+                                                       "", wfEnumDataSources.wfDataSourceData)
             End If
         End If
 
@@ -199,7 +199,7 @@ Public Class ProductAvailability
                                                     "BaseUnit,SalesUnit", _
                                                     "tdProducts", _
                                                     "ProductID=" & lProductID, _
-                                                    "", "", wfEnumDataSources.ReadFromDB)
+                                                    "", "", wfEnumDataSources.wfDataSourceData)
         If oProduct.EOF() Then
             LogSysEvent("Artikel nicht verfügbar: " & lProductID, "dorrador", wfEnumEventLogEntryTypes.Warning, 0)
             Return cResult

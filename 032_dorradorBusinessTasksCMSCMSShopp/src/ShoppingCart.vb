@@ -131,7 +131,7 @@ Public Class ShoppingCart
 
     Public Function gbDelete(ByVal oClientInfo As ClientInfo, ByVal lcartid As Int32) As Boolean
         ' When this flag is set, matching rows in tdCMSShoppingCartPos are also deleted directly.
-        Dim bDeleteShoppingCartPos As Boolean = gbGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName = 'DeleteShoppingCartPos'", False, wfEnumDataSources.DATASOURCE_DATABASE)
+        Dim bDeleteShoppingCartPos As Boolean = gbGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName = 'DeleteShoppingCartPos'", False, wfEnumDataSources.wfDataSourceData)
         Dim lPositionIndex As Int32
         Dim lPositionCount As Int32
         Dim oPosition As ShoppingCartPos
@@ -243,7 +243,7 @@ Public Class ShoppingCart
 
             ' The sales unit is SalesUnit, or BaseUnit when that is empty. It stays empty when the
             ' product is not found.
-            rs = grsGetDBRecordset(oClientInfo, "BaseUnit, SalesUnit", "tdProducts", "ProductID= " & lProductID, "", "", wfEnumDataSources.DATASOURCE_DATABASE)
+            rs = grsGetDBRecordset(oClientInfo, "BaseUnit, SalesUnit", "tdProducts", "ProductID= " & lProductID, "", "", wfEnumDataSources.wfDataSourceData)
             If rs.EOF = False Then
                 If rs.Item("SalesUnit").sValue = "" Then
                     sSalesUnit = rs.Item("BaseUnit").sValue
@@ -300,7 +300,7 @@ Public Class ShoppingCart
             ' is created first.
             oCartPos = oPosition(oClientInfo, lProductID, lVariantID, lCartID)
 
-            rs = grsGetDBRecordset(oClientInfo, "BaseUnit, SalesUnit", "tdProducts", "ProductID= " & lProductID, "", "", wfEnumDataSources.DATASOURCE_DATABASE)
+            rs = grsGetDBRecordset(oClientInfo, "BaseUnit, SalesUnit", "tdProducts", "ProductID= " & lProductID, "", "", wfEnumDataSources.wfDataSourceData)
             If rs.EOF = False Then
                 If rs.Item("SalesUnit").sValue = "" Then
                     sSalesUnit = rs.Item("BaseUnit").sValue
@@ -440,7 +440,7 @@ Public Class ShoppingCart
         Try
 
             ' erst die art der versandkostenberechnung ermitteln
-            lActiveShippingType = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" & gsStr2Sql("UseShipmentCondition"), 0, wfEnumDataSources.DATASOURCE_DATABASE)
+            lActiveShippingType = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" & gsStr2Sql("UseShipmentCondition"), 0, wfEnumDataSources.wfDataSourceData)
 
             ' keine versandkosten
             If lActiveShippingType = 0 Then
@@ -477,20 +477,20 @@ Public Class ShoppingCart
             If sShipmentCondName = "" Then
                 ' The sort on WebshopDefault is appended to the table name because no filter is
                 ' given. Ascending order puts a -1 flag ahead of 0.
-                sShipmentCondName = gsGetDBValue(oClientInfo, "ShipmentCondName", "tdShipmentConditions order by WebshopDefault", "", "", wfEnumDataSources.DATASOURCE_DATABASE)
+                sShipmentCondName = gsGetDBValue(oClientInfo, "ShipmentCondName", "tdShipmentConditions order by WebshopDefault", "", "", wfEnumDataSources.wfDataSourceData)
             End If
 
             ' nun die Zuordnung zur Versandkostenposition
             If sShipmentCondName <> "" Then
                 ' die richtige ProduktID zu einer Versandkostenbedingung suchen
-                lProductID = glGetDBValue(oClientInfo, "ShipmentCondProductID", "tdShipmentConditions", "ShipmentCondName=" & gsStr2Sql(sShipmentCondName), -1, wfEnumDataSources.DATASOURCE_DATABASE)
+                lProductID = glGetDBValue(oClientInfo, "ShipmentCondProductID", "tdShipmentConditions", "ShipmentCondName=" & gsStr2Sql(sShipmentCondName), -1, wfEnumDataSources.wfDataSourceData)
                 ' A product ID of 0 counts as not set, so the fallbacks apply:
                 ' ProductShipmentCondition first, then Sales_ManualPosProduct.
                 If lProductID = 0 Then lProductID = -1
             End If
 
             If lProductID = -1 Then
-                lProductID = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName = 'ProductShipmentCondition'", -1, wfEnumDataSources.DATASOURCE_DATABASE)
+                lProductID = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName = 'ProductShipmentCondition'", -1, wfEnumDataSources.wfDataSourceData)
             End If
             If lProductID = -1 Then
                 lProductID = GeneralProperties.glGetGeneralProperty(oClientInfo, "Sales_ManualPosProduct", -1, 0, 0)
@@ -507,7 +507,7 @@ Public Class ShoppingCart
 
             ' erweiterte Berechnung der Versandkosten
             If lActiveShippingType = 1 Then
-                lCalculationBase = glGetDBValue(oClientInfo, "CalculationBase", "tdShipmentConditions", "ShipmentCondName=" & gsStr2Sql(sShipmentCondName), 0, wfEnumDataSources.DATASOURCE_DATABASE)
+                lCalculationBase = glGetDBValue(oClientInfo, "CalculationBase", "tdShipmentConditions", "ShipmentCondName=" & gsStr2Sql(sShipmentCondName), 0, wfEnumDataSources.wfDataSourceData)
                 ' wenn CalculationBase=0 dann Positionssumme sonst Gewichtssumme
                 cBaseValue = gcGetShoppingCartSum(oClientInfo, Me, lCartID, lCustomerID, False)
                 cCount = 0
@@ -585,7 +585,7 @@ Public Class ShoppingCart
 
         Try
             ' erst die art der zahlungsberechnung ermitteln
-            lActivePaymentType = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" & gsStr2Sql("UsePayment"), 0, wfEnumDataSources.DATASOURCE_DATABASE)
+            lActivePaymentType = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" & gsStr2Sql("UsePayment"), 0, wfEnumDataSources.wfDataSourceData)
 
             ' keine zahlungsberechnung
             If lActivePaymentType = 0 Then
@@ -616,19 +616,19 @@ Public Class ShoppingCart
             If sPayment = "" Then
                 ' ConditionID is read as a string and converted with glCInt for the lookup.
                 ' Ascending order on Webshopdefault puts a -1 flag first.
-                sPayment = gsGetDBValue(oClientInfo, "ConditionID", "tdPaymentConditions order by Webshopdefault", "", "", wfEnumDataSources.DATASOURCE_DATABASE)
+                sPayment = gsGetDBValue(oClientInfo, "ConditionID", "tdPaymentConditions order by Webshopdefault", "", "", wfEnumDataSources.wfDataSourceData)
             End If
 
             ' nun die Zuordnung zur Zahlungsposition
             If sPayment <> "" Then
                 ' die richtige ProduktID zu einer Zahlungsbedingung suchen
-                lProductID = glGetDBValue(oClientInfo, "PaymentCondProductID", "tdPaymentConditions", "ConditionID=" & glCInt(sPayment), -1, wfEnumDataSources.DATASOURCE_DATABASE)
+                lProductID = glGetDBValue(oClientInfo, "PaymentCondProductID", "tdPaymentConditions", "ConditionID=" & glCInt(sPayment), -1, wfEnumDataSources.wfDataSourceData)
                 If lProductID = 0 Then lProductID = -1
             End If
 
             If lProductID = -1 Then
                 ' Unlike shipping, ProductPayment is the only fallback.
-                lProductID = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName = 'ProductPayment'", -1, wfEnumDataSources.DATASOURCE_DATABASE)
+                lProductID = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName = 'ProductPayment'", -1, wfEnumDataSources.wfDataSourceData)
             End If
 
             If lProductID = -1 Then
@@ -693,7 +693,7 @@ Public Class ShoppingCart
                                " AND " & vbTab & _
                                "tdShipmentCountries.CountryID = tdShipmentCountryPrices.CountryID", _
                                 "tdShipmentCountryPrices.CountryID=" & _
-                               gsStr2Sql(sCountryID) & " AND tdShipmentCountryPrices.ShipmentCondName=" & gsStr2Sql(sShipmentType), "", "", wfEnumDataSources.DATASOURCE_DATABASE)
+                               gsStr2Sql(sCountryID) & " AND tdShipmentCountryPrices.ShipmentCondName=" & gsStr2Sql(sShipmentType), "", "", wfEnumDataSources.wfDataSourceData)
 
         If Not rs.EOF Then
             cPrice = rs.Item("Price").cValue
@@ -754,7 +754,7 @@ Public Class ShoppingCart
         End If
 
         ' Without a row, price and PriceType stay 0.
-        rs = grsGetDBRecordset(oClientInfo, "*", "tdPaymentConditionCountries", "CountryID=" & gsStr2Sql(sCountryID) & " AND ConditionID=" & glCInt(sPayment), "", "", wfEnumDataSources.DATASOURCE_DATABASE)
+        rs = grsGetDBRecordset(oClientInfo, "*", "tdPaymentConditionCountries", "CountryID=" & gsStr2Sql(sCountryID) & " AND ConditionID=" & glCInt(sPayment), "", "", wfEnumDataSources.wfDataSourceData)
 
         If Not rs.EOF Then
             cPrice = rs.Item("Price").cValue
@@ -803,7 +803,7 @@ Public Class ShoppingCart
         ' With an address, the cart is looked up through tdCMSShoppingCarts. Its ID, or 0 when
         ' there is none, replaces the session cart ID.
         If Members.lProp("AddressID", 0) <> 0 Then
-            lShoppingCartID = glGetDBValue(oClientInfo, "ShoppingCartID", "tdCMSShoppingCarts", "AddressID=" & Members.lProp("AddressID", 0), 0, wfEnumDataSources.DATASOURCE_DATABASE)
+            lShoppingCartID = glGetDBValue(oClientInfo, "ShoppingCartID", "tdCMSShoppingCarts", "AddressID=" & Members.lProp("AddressID", 0), 0, wfEnumDataSources.wfDataSourceData)
             Call oClientInfo.oSessionCache.gbSetValue("DataView", "Info", "Global_ShoppingCartID", lShoppingCartID)
         Else
             lShoppingCartID = oClientInfo.oSessionCache.glGetValue("DataView", "Info", "Global_ShoppingCartID", 0)
@@ -811,7 +811,7 @@ Public Class ShoppingCart
 
         ' Without a cart ID, lSaveShoppingCart stays 0 and only the client value is read.
         If lShoppingCartID <> 0 Then
-            lSaveShoppingCart = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName = 'SaveShoppingCart'", 0, wfEnumDataSources.DATASOURCE_DATABASE)
+            lSaveShoppingCart = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName = 'SaveShoppingCart'", 0, wfEnumDataSources.wfDataSourceData)
         End If
 
         lSelect = lSaveShoppingCart
@@ -820,7 +820,7 @@ Public Class ShoppingCart
 
             Case 1
 
-                rs = grsGetDBRecordset(oClientInfo, "*", "tdCMSShoppingCarts", "ShoppingCartID=" & lShoppingCartID, "", "", wfEnumDataSources.DATASOURCE_DATABASE)
+                rs = grsGetDBRecordset(oClientInfo, "*", "tdCMSShoppingCarts", "ShoppingCartID=" & lShoppingCartID, "", "", wfEnumDataSources.wfDataSourceData)
 
                 If rs.EOF = False Then
                     lShoppingCartID = rs.Item("ShoppingCartID").lValue
@@ -843,7 +843,7 @@ Public Class ShoppingCart
                         If oField.Name <> "CompleteInfo" And oField.Name <> "CreationDate" Then Members.Prop(oField.Name) = oField.sValue
                     Next
 
-                    rsNew = grsGetDBRecordset(oClientInfo, "*", "tdCMSShoppingCartPos", "ShoppingCartID=" & lShoppingCartID, "", "", wfEnumDataSources.DATASOURCE_DATABASE)
+                    rsNew = grsGetDBRecordset(oClientInfo, "*", "tdCMSShoppingCartPos", "ShoppingCartID=" & lShoppingCartID, "", "", wfEnumDataSources.wfDataSourceData)
 
                     While rsNew.EOF = False
                         oPos = New ShoppingCartPos
@@ -920,7 +920,7 @@ Public Class ShoppingCart
         If Members.lProp("AddressID", 0) <> 0 Then
             ' Database storage is only considered for a cart tied to an address. Otherwise
             ' lSavePath stays 0 and the cart lives in the client value.
-            lSavePath = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName = 'SaveShoppingCart'", 0, wfEnumDataSources.DATASOURCE_DATABASE)
+            lSavePath = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName = 'SaveShoppingCart'", 0, wfEnumDataSources.wfDataSourceData)
         End If
 
         Select Case lSavePath
@@ -957,7 +957,7 @@ Public Class ShoppingCart
                     ' holds no cart ID yet.
                     If lShoppingCartID = 0 Then
                         ' abgelaufene Warenkörbe löschen
-                        lShoppingCartExpire = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName = 'SaveShoppingCartDays'", 0, wfEnumDataSources.DATASOURCE_DATABASE)
+                        lShoppingCartExpire = glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName = 'SaveShoppingCartDays'", 0, wfEnumDataSources.wfDataSourceData)
 
                         If lShoppingCartExpire > 0 Then
                             ' Expired positions are deleted first because they are found through a
@@ -991,7 +991,7 @@ Public Class ShoppingCart
                     ' The filter 1=2 returns no rows. The recordset is read only for its column
                     ' list, and every other column is filled from the Members property of the same
                     ' name.
-                    rs = grsGetDBRecordset(oClientInfo, "*", "tdCMSShoppingCarts", "1=2", "", "", wfEnumDataSources.DATASOURCE_DATABASE)
+                    rs = grsGetDBRecordset(oClientInfo, "*", "tdCMSShoppingCarts", "1=2", "", "", wfEnumDataSources.wfDataSourceData)
 
                     For Each oField In rs.Fields()
                         If oField.Name <> "ShoppingCartID" And oField.Name <> "CreationDate" And oField.Name <> "CompleteInfo" Then
@@ -1033,7 +1033,7 @@ Public Class ShoppingCart
                         glDBExecute(oClientInfo, sStmt)
 
                         sStmt = ""
-                        rs = grsGetDBRecordset(oClientInfo, "*", "tdCMSShoppingCartPos", "1=2", "", "", wfEnumDataSources.DATASOURCE_DATABASE)
+                        rs = grsGetDBRecordset(oClientInfo, "*", "tdCMSShoppingCartPos", "1=2", "", "", wfEnumDataSources.wfDataSourceData)
 
                         For Each oField In rs.Fields()
                             If oField.Name <> "ShoppingCartID" And oField.Name <> "PosID" And oField.Name <> "CompletePosInfo" Then

@@ -359,14 +359,14 @@ Public Class ShoppingCartFunctions
         ' When UseDeliveryTemplateCustomer is -1, the country's template customer takes
         ' precedence over the logged-in customer. The country's own DefaultCustomer is tried
         ' before the one of its country group.
-        If glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" & gsStr2Sql("UseDeliveryTemplateCustomer") & " AND CMSID=1", 0, PublicEnums.wfEnumDataSources.dsCurrentCompany) = -1 Then
+        If glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" & gsStr2Sql("UseDeliveryTemplateCustomer") & " AND CMSID=1", 0, PublicEnums.wfEnumDataSources.wfDataSourceData) = -1 Then
             sCountryID = oClientInfo.oSessionCache.gsGetValue("DataView", "Info", "Global_CountryID", String.Empty)
             ' Without a country in the session, the template step is skipped and the chain
             ' starts with the session customer.
             If sCountryID.Length > 0 Then
-                lResult = glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "CountryID=" & gsStr2Sql(sCountryID), 0, PublicEnums.wfEnumDataSources.dsCurrentCompany)
+                lResult = glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "CountryID=" & gsStr2Sql(sCountryID), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
                 If lResult = 0 Then
-                    lResult = glGetDBValue(oClientInfo, "cg.DefaultCustomer", "tdCountries c LEFT JOIN tdCountryGroups cg ON c.CountryGroup=cg.CountryGroupName", "c.CountryID=" & gsStr2Sql(sCountryID), 0, PublicEnums.wfEnumDataSources.dsCurrentCompany)
+                    lResult = glGetDBValue(oClientInfo, "cg.DefaultCustomer", "tdCountries c LEFT JOIN tdCountryGroups cg ON c.CountryGroup=cg.CountryGroupName", "c.CountryID=" & gsStr2Sql(sCountryID), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
                 End If
             End If
         End If
@@ -378,10 +378,10 @@ Public Class ShoppingCartFunctions
             lResult = oClientInfo.oSessionCache.glGetValue("DataView", "Info", "Global_CustomerID", 0)
         End If
         If lResult = 0 Then
-            lResult = glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "Webshopdefault=-1", 0, PublicEnums.wfEnumDataSources.dsCurrentCompany)
+            lResult = glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "Webshopdefault=-1", 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
         If lResult = 0 Then
-            lResult = glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountryGroups", "WebshopDefault=-1", 0, PublicEnums.wfEnumDataSources.dsCurrentCompany)
+            lResult = glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountryGroups", "WebshopDefault=-1", 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
         If lResult = 0 Then
             lResult = Sys.Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "Template_WebShopCustomer")
@@ -470,7 +470,7 @@ Public Class ShoppingCartFunctions
 
             ' With delivery template customers, the delivery tax ignores sSACountry and uses
             ' an empty country instead.
-            If glGetDBValue(oclientinfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" & gsStr2Sql("UseDeliveryTemplateCustomer") & " AND CMSID=1", 0, PublicEnums.wfEnumDataSources.dsCurrentCompany) = -1 Then
+            If glGetDBValue(oclientinfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" & gsStr2Sql("UseDeliveryTemplateCustomer") & " AND CMSID=1", 0, PublicEnums.wfEnumDataSources.wfDataSourceData) = -1 Then
                 lTaxation = Sys.Main.Tax.glGetCustomerDeliveryTax(oclientinfo, lCustomerID, String.Empty)
             Else
                 lTaxation = Sys.Main.Tax.glGetCustomerDeliveryTax(oclientinfo, lCustomerID, sSACountry)
@@ -536,7 +536,7 @@ Public Class ShoppingCartFunctions
 
         ' Only with GetShipmentConditionOnLogIn set is the customer's stored shipment
         ' condition used. An empty value falls back to the condition already in the cart.
-        If gbGetDBValue(oclientinfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" & gsStr2Sql("GetShipmentConditionOnLogIn"), False, PublicEnums.wfEnumDataSources.dsCurrentCompany) Then
+        If gbGetDBValue(oclientinfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" & gsStr2Sql("GetShipmentConditionOnLogIn"), False, PublicEnums.wfEnumDataSources.wfDataSourceData) Then
             sShipConds = gsGetDBValue(oclientinfo, "ShipmentCondition", "tdCustomers", "AddressID=" & lAddressID)
         End If
         If sShipConds.Length = 0 Then
@@ -549,7 +549,7 @@ Public Class ShoppingCartFunctions
 
         ' Only with GetPaymentTypeOnLogIn set is the customer's stored payment condition used.
         ' An empty value falls back to the payment type already in the cart.
-        If gbGetDBValue(oclientinfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" & gsStr2Sql("GetPaymentTypeOnLogIn"), False, PublicEnums.wfEnumDataSources.dsCurrentCompany) Then
+        If gbGetDBValue(oclientinfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" & gsStr2Sql("GetPaymentTypeOnLogIn"), False, PublicEnums.wfEnumDataSources.wfDataSourceData) Then
             sPaymentType = gsGetDBValue(oclientinfo, "PaymentConditions", "tdCustomers", "AddressID=" & lAddressID)
         End If
         If sPaymentType = "" Then
@@ -733,7 +733,7 @@ Public Class ShoppingCartFunctions
             ' The group comes from the country's tdCountries row. If the country is not found,
             ' the group flagged as the webshop default is used. The default is looked up on
             ' every call, even when the country exists.
-            sCountryGroup = gsGetDBValue(oClientInfo, "CountryGroup", "tdCountries", "CountryID=" & gsStr2Sql(sCountryID), gsGetDBValue(oClientInfo, "CountryGroupName", "tdCountryGroups", "Webshopdefault=-1", "", PublicEnums.wfEnumDataSources.dsCurrentCompany), PublicEnums.wfEnumDataSources.dsCurrentCompany)
+            sCountryGroup = gsGetDBValue(oClientInfo, "CountryGroup", "tdCountries", "CountryID=" & gsStr2Sql(sCountryID), gsGetDBValue(oClientInfo, "CountryGroupName", "tdCountryGroups", "Webshopdefault=-1", "", PublicEnums.wfEnumDataSources.wfDataSourceData), PublicEnums.wfEnumDataSources.wfDataSourceData)
             If Not gbGetShipmentCountryGroupPrices(oClientInfo, sShipmentCondName, lCustomerID, sCountryID, sCountryGroup, lProductID, cCalculationAmount, lShipmentCalculationBase, oShipmentProp) Then
                 Return False
             End If

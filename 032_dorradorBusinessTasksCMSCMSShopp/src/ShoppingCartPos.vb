@@ -90,7 +90,7 @@ Public Class ShoppingCartPos
         ' quantity is rounded in the customer's currency, so a missing Quantity (default 0)
         ' gives 0.
         If Not bSinglePrice Then
-            sCustomerCurrency = gsGetDBValue(oClientinfo, "CurrencyUnit", "tdCustomers", "CustomerID=" & lCustomerID, "", PublicEnums.wfEnumDataSources.wfSrcCache)
+            sCustomerCurrency = gsGetDBValue(oClientinfo, "CurrencyUnit", "tdCustomers", "CustomerID=" & lCustomerID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             cPrice = Currencies.gcCurrRoundCash(oClientinfo, cPrice * cQuantity, sCustomerCurrency)
         End If
 

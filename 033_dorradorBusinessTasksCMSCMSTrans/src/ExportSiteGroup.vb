@@ -63,10 +63,10 @@ Public Class ExportSiteGroup
         'Alle Daten sammeln
         mlSiteGroupID = lSiteGroupID
 
-        msSiteGroupTree = DataMethods.gsGetDBValue(oClientInfo, "SiteGroupTree", "tdCMSSiteGroups", "SiteGroupID=" & mlSiteGroupID, "", wfEnumDataSources.wfDataSourceDefault)
+        msSiteGroupTree = DataMethods.gsGetDBValue(oClientInfo, "SiteGroupTree", "tdCMSSiteGroups", "SiteGroupID=" & mlSiteGroupID, "", wfEnumDataSources.wfDataSourceData)
         ' Selects every group whose tree value starts with this group's tree value. That is
         ' the group itself plus all its subgroups, in tree order.
-        oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "SiteGroupID", "tdCMSSiteGroups", "SiteGroupTree like " & DataTools.gsStr2Sql(msSiteGroupTree & "%"), "", "sitegrouptree", wfEnumDataSources.wfDataSourceDefault)
+        oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "SiteGroupID", "tdCMSSiteGroups", "SiteGroupTree like " & DataTools.gsStr2Sql(msSiteGroupTree & "%"), "", "sitegrouptree", wfEnumDataSources.wfDataSourceData)
 
         ' All collecting must finish before any output is written. mbExportTable,
         ' mbExportPrint and mbExportDataview read only the collections filled here.
@@ -95,7 +95,7 @@ Public Class ExportSiteGroup
         oinfo.bAppend("</MainLayoutContentTypeID>")
         'Generelle Eigenschaften
         oinfo.bAppend("<CMSGeneral>")
-        oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCMSGeneralProperties", "", "", "", wfEnumDataSources.wfDataSourceDefault)
+        oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCMSGeneralProperties", "", "", "", wfEnumDataSources.wfDataSourceData)
         Do Until oTmp.EOF
             sTmpField = oTmp.Item("PropertyName").sValue
             sTmpValue = oTmp.Item("PropertyValue").sValue
@@ -157,7 +157,7 @@ Public Class ExportSiteGroup
             Try
                 ' The CMSTemplate property of CMS 1 selects the template set, and "Default" is
                 ' used when the property is absent.
-                Dim sTmp As String = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName='CMSTemplate' and CMSID=1", "Default", wfEnumDataSources.wfDataSourceDefault)
+                Dim sTmp As String = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName='CMSTemplate' and CMSID=1", "Default", wfEnumDataSources.wfDataSourceData)
                 ' Each level is created in turn, parents first, down to the Images folder that
                 ' mCopyImages writes into.
                 FileSystem.gbCreateFolder(oClientInfo.sAppPath & "\Template\CMS\" & sTmp)
@@ -194,12 +194,12 @@ Public Class ExportSiteGroup
         'SiteGroupID
         mbGetExportSiteGroup(oClientInfo, lSiteGroupID)
         'Sites
-        oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCMSSiteGroupSites", "SiteGroupID=" & lSiteGroupID, "", "", wfEnumDataSources.wfDataSourceDefault)
+        oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCMSSiteGroupSites", "SiteGroupID=" & lSiteGroupID, "", "", wfEnumDataSources.wfDataSourceData)
         Do While oTmp.EOF = False
             mbGetExportSite(oClientInfo, oTmp.Item("SiteID").lValue)
             oTmp.MoveNext()
         Loop
-        oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCMSSiteGroupContents", "SiteGroupID=" & lSiteGroupID, "", "", wfEnumDataSources.wfDataSourceDefault)
+        oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCMSSiteGroupContents", "SiteGroupID=" & lSiteGroupID, "", "", wfEnumDataSources.wfDataSourceData)
         Do While oTmp.EOF = False
             mbGetExportContent(oClientInfo, oTmp.Item("ContentID").lValue)
             oTmp.MoveNext()
@@ -294,7 +294,7 @@ Public Class ExportSiteGroup
 
     Private Function mbGetExportSiteGroup(ByVal oClientInfo As ClientInfo, ByVal lSiteGroupID As Integer) As Boolean
         Try
-            Dim sTmpTree As String = DataMethods.gsGetDBValue(oClientInfo, "SiteGroupTree", "tdCMSSiteGroups", "SiteGroupID=" & lSiteGroupID, "", wfEnumDataSources.wfDataSourceDefault)
+            Dim sTmpTree As String = DataMethods.gsGetDBValue(oClientInfo, "SiteGroupTree", "tdCMSSiteGroups", "SiteGroupID=" & lSiteGroupID, "", wfEnumDataSources.wfDataSourceData)
 
             mcolSiteGroups.Add(lSiteGroupID, "ID" & lSiteGroupID, -1, -1)
 
@@ -341,7 +341,7 @@ Public Class ExportSiteGroup
                 ' DefinitionID element anywhere in it is followed. A value that is not valid
                 ' XML throws, and this is logged after the type's own tables have already been
                 ' walked.
-                Dim sDefinition As String = DataMethods.gsGetDBValue(oClientInfo, "SearchDefinitions", "tdCMSSiteTypeBusinessSearch", "SiteTypeID=" & lSiteType, "", wfEnumDataSources.wfDataSourceDefault)
+                Dim sDefinition As String = DataMethods.gsGetDBValue(oClientInfo, "SearchDefinitions", "tdCMSSiteTypeBusinessSearch", "SiteTypeID=" & lSiteType, "", wfEnumDataSources.wfDataSourceData)
 
                 If sDefinition.Length > 0 Then
                     Dim xml As New XmlDocument
@@ -372,7 +372,7 @@ Public Class ExportSiteGroup
             Try
                 mbSetTables(oClientInfo, "DefinitionID", lDefinition)
 
-                iCatID = DataMethods.glGetDBValue(oClientInfo, "CategoryID", "tdCMSBusinessSearchDefinitions", "DefinitionID=" & lDefinition, 0, wfEnumDataSources.wfDataSourceDefault)
+                iCatID = DataMethods.glGetDBValue(oClientInfo, "CategoryID", "tdCMSBusinessSearchDefinitions", "DefinitionID=" & lDefinition, 0, wfEnumDataSources.wfDataSourceData)
                 If iCatID <> 0 Then
                     If mcolSearchCategories.bItemExists(Sys.Tools.DataTypeFunctions.gsCStr(iCatID)) = False Then mcolSearchCategories.Add(iCatID, "", -1, -1)
                 End If
@@ -432,7 +432,7 @@ Public Class ExportSiteGroup
                 Dim lTmpCounter As Integer
                 Dim lID As Integer
                 For lTmpCounter = 0 To aTmp.Length - 1
-                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceData)
                     Do Until oTmp.EOF
                         lID = oTmp.Item(aTmp(lTmpCounter)).lValue
                         mbGetExportLayout(oclientinfo, lID)
@@ -448,7 +448,7 @@ Public Class ExportSiteGroup
                 Dim lTmpCounter As Integer
                 Dim lID As Integer
                 For lTmpCounter = 0 To aTmp.Length - 1
-                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceData)
                     Do Until oTmp.EOF
                         lID = oTmp.Item(aTmp(lTmpCounter)).lValue
                         mbGetExportFormat(oclientinfo, lID)
@@ -467,7 +467,7 @@ Public Class ExportSiteGroup
                 Dim lTmpCounter As Integer
                 Dim lID As Integer
                 For lTmpCounter = 0 To aTmp.Length - 1
-                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceData)
                     Do Until oTmp.EOF
                         lID = oTmp.Item(aTmp(lTmpCounter)).lValue
                         mbGetExportContent(oclientinfo, lID)
@@ -485,7 +485,7 @@ Public Class ExportSiteGroup
                 Dim lTmpCounter As Integer
                 Dim lID As Integer
                 For lTmpCounter = 0 To aTmp.Length - 1
-                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceData)
                     Do Until oTmp.EOF
                         lID = oTmp.Item(aTmp(lTmpCounter)).lValue
                         mbGetExportStatus(oclientinfo, lID)
@@ -503,7 +503,7 @@ Public Class ExportSiteGroup
                 Dim lTmpCounter As Integer
                 Dim lID As Integer
                 For lTmpCounter = 0 To aTmp.Length - 1
-                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceData)
                     Do Until oTmp.EOF
                         lID = oTmp.Item(aTmp(lTmpCounter)).lValue
                         mbGetExportSite(oclientinfo, lID)
@@ -521,7 +521,7 @@ Public Class ExportSiteGroup
                 Dim lTmpCounter As Integer
                 Dim lID As Integer
                 For lTmpCounter = 0 To aTmp.Length - 1
-                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceData)
                     Do Until oTmp.EOF
                         lID = oTmp.Item(aTmp(lTmpCounter)).lValue
                         mbGetExportStyle(oclientinfo, lID)
@@ -539,7 +539,7 @@ Public Class ExportSiteGroup
                 Dim lTmpCounter As Integer
                 Dim lID As Integer
                 For lTmpCounter = 0 To aTmp.Length - 1
-                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceData)
                     Do Until oTmp.EOF
                         lID = oTmp.Item(aTmp(lTmpCounter)).lValue
                         mbGetExportSiteGroup(oclientinfo, lID)
@@ -558,7 +558,7 @@ Public Class ExportSiteGroup
                 ' Event references are names, read as strings rather than numeric IDs.
                 Dim sValue As String
                 For lTmpCounter = 0 To aTmp.Length - 1
-                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceData)
                     Do Until oTmp.EOF
                         sValue = oTmp.Item(aTmp(lTmpCounter)).sValue
                         mbGetExportEvent(oclientinfo, sValue)
@@ -578,7 +578,7 @@ Public Class ExportSiteGroup
                 Dim lTmpCounter As Integer
                 Dim lID As Integer
                 For lTmpCounter = 0 To aTmp.Length - 1
-                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceData)
                     Do Until oTmp.EOF
                         lID = oTmp.Item(aTmp(lTmpCounter)).lValue
                         mbGetExportSiteType(oclientinfo, lID)
@@ -596,7 +596,7 @@ Public Class ExportSiteGroup
                 Dim lTmpCounter As Integer
                 Dim lID As Integer
                 For lTmpCounter = 0 To aTmp.Length - 1
-                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceData)
                     Do Until oTmp.EOF
                         lID = oTmp.Item(aTmp(lTmpCounter)).lValue
                         mbGetExportContentType(oclientinfo, lID)
@@ -614,7 +614,7 @@ Public Class ExportSiteGroup
                 Dim lTmpCounter As Integer
                 Dim lID As Integer
                 For lTmpCounter = 0 To aTmp.Length - 1
-                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oclientinfo, aTmp(lTmpCounter), sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceData)
                     Do Until oTmp.EOF
                         lID = oTmp.Item(aTmp(lTmpCounter)).lValue
                         mbGetExportDefinition(oclientinfo, lID)
@@ -627,7 +627,7 @@ Public Class ExportSiteGroup
             ' ID. Only site and status targets are followed. Links to other kinds are exported
             ' with the link row, but their targets are not collected.
             If sTableName = "tdCMSLinks" Then
-                oTmp = DataMethods.grsGetDBRecordset(oclientinfo, "TargetType,Param", sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                oTmp = DataMethods.grsGetDBRecordset(oclientinfo, "TargetType,Param", sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceData)
                 Do Until oTmp.EOF
                     If oTmp.Item("TargetType").sValue = "CMSSites" Then
                         mbGetExportSite(oclientinfo, oTmp.Item("Param").lValue)
@@ -644,7 +644,7 @@ Public Class ExportSiteGroup
             ' the ID. The empty-string check skips statuses without a default before lValue is
             ' read.
             If sTableName = "tdCMSStatus" Then
-                oTmp = DataMethods.grsGetDBRecordset(oclientinfo, "DefaultValue,DefaultType", sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                oTmp = DataMethods.grsGetDBRecordset(oclientinfo, "DefaultValue,DefaultType", sTableName, oTmpTable.Item("KeyField").sValue & "=" & lRecordID, "", "", wfEnumDataSources.wfDataSourceData)
                 Do Until oTmp.EOF
                     'CMSLayouts
                     If oTmp.Item("DefaultType").sValue = "CMSLayouts" And oTmp.Item("DefaultValue").sValue <> "" Then
@@ -758,7 +758,7 @@ Public Class ExportSiteGroup
                         End If
                         sTmp = sTmp & sValue
                     Next
-                    oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTable, sPKField & " in (" & sTmp & ")", "", "SiteGroupTree", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTable, sPKField & " in (" & sTmp & ")", "", "SiteGroupTree", wfEnumDataSources.wfDataSourceData)
 
                     Do Until oTmp.EOF
                         oinfo.bAppend(DataTools.gsRecord2XmlCData(oTmp))
@@ -771,7 +771,7 @@ Public Class ExportSiteGroup
                         Case 0
                             For Each sValue In colTmp
 
-                                oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTable, sPKField & "=" & DataTools.gsStr2Sql(sValue), "", "", wfEnumDataSources.wfDataSourceDefault)
+                                oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTable, sPKField & "=" & DataTools.gsStr2Sql(sValue), "", "", wfEnumDataSources.wfDataSourceData)
                                 Do Until oTmp.EOF
                                     oinfo.bAppend(DataTools.gsRecord2XmlCData(oTmp))
                                     oTmp.MoveNext()
@@ -782,7 +782,7 @@ Public Class ExportSiteGroup
                         Case 1
                             For Each lValue In colTmp
 
-                                oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTable, sPKField & "=" & lValue, "", "", wfEnumDataSources.wfDataSourceDefault)
+                                oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTable, sPKField & "=" & lValue, "", "", wfEnumDataSources.wfDataSourceData)
                                 Do Until oTmp.EOF
                                     oinfo.bAppend(DataTools.gsRecord2XmlCData(oTmp))
                                     oTmp.MoveNext()
@@ -812,10 +812,10 @@ Public Class ExportSiteGroup
         oInfo.bAppend("<InfoPrint>")
         For Each lLayoutID In mcolLayouts
 
-            lMemberID = DataMethods.glGetDBValue(oClientInfo, "DesignerID", "tdCMSLayouts", "LayoutID=" & lLayoutID, 0, wfEnumDataSources.wfDataSourceDefault)
+            lMemberID = DataMethods.glGetDBValue(oClientInfo, "DesignerID", "tdCMSLayouts", "LayoutID=" & lLayoutID, 0, wfEnumDataSources.wfDataSourceData)
             ' Zero means the layout has no print designer.
             If lMemberID > 0 Then
-                oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPrintFormMembers", "MemberID=" & lMemberID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPrintFormMembers", "MemberID=" & lMemberID, "", "", wfEnumDataSources.wfDataSourceData)
                 If oTmp.EOF = False Then
                     oInfo.bAppend("<Design" & lMemberID & ">")
                     lMemberTypeID = oTmp.Item("MemberTypeID").lValue
@@ -823,18 +823,18 @@ Public Class ExportSiteGroup
                     oInfo.bAppend(DataTools.gsRecordset2XmlCData(oTmp))
                     oInfo.bAppend("</tdPrintFormMembers>")
 
-                    oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPrintFormsMemberTypes", "DesignType=1 AND MemberTypeID=" & lMemberTypeID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPrintFormsMemberTypes", "DesignType=1 AND MemberTypeID=" & lMemberTypeID, "", "", wfEnumDataSources.wfDataSourceData)
                     oInfo.bAppend("<tdPrintFormsMemberTypes>")
                     oInfo.bAppend(DataTools.gsRecordset2XmlCData(oTmp))
                     oInfo.bAppend("</tdPrintFormsMemberTypes>")
 
-                    oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPrintFormsActions", "DesignType=1 AND MemberTypeID=" & lMemberTypeID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPrintFormsActions", "DesignType=1 AND MemberTypeID=" & lMemberTypeID, "", "", wfEnumDataSources.wfDataSourceData)
                     oInfo.bAppend("<tdPrintFormsActions>")
                     oInfo.bAppend(DataTools.gsRecordset2XmlCData(oTmp))
                     oInfo.bAppend("</tdPrintFormsActions>")
 
 
-                    oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "tdPrintFormsActionGroups.*", "tdPrintFormsActions inner join tdPrintFormsActionGroups on tdPrintFormsActionGroups.GroupID = tdPrintFormsActions.GroupID", "tdPrintFormsActionGroups.DesignType=1 and membertypeid=" & lMemberTypeID, "tdPrintFormsActionGroups.GroupID, GroupDesc, tdPrintFormsActionGroups.Designtype", "", wfEnumDataSources.wfDataSourceDefault)
+                    oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "tdPrintFormsActionGroups.*", "tdPrintFormsActions inner join tdPrintFormsActionGroups on tdPrintFormsActionGroups.GroupID = tdPrintFormsActions.GroupID", "tdPrintFormsActionGroups.DesignType=1 and membertypeid=" & lMemberTypeID, "tdPrintFormsActionGroups.GroupID, GroupDesc, tdPrintFormsActionGroups.Designtype", "", wfEnumDataSources.wfDataSourceData)
                     oInfo.bAppend("<tdPrintFormsActionGroups>")
                     oInfo.bAppend(DataTools.gsRecordset2XmlCData(oTmp))
                     oInfo.bAppend("</tdPrintFormsActionGroups>")
@@ -849,7 +849,7 @@ Public Class ExportSiteGroup
 
         For Each lLayoutID In mcolLayouts
             If lLayoutID > 0 Then
-                otmp2 = DataMethods.grsGetDBRecordset(oClientInfo, "DesignerID", "tdCMSLayouts", "LayoutID=" & lLayoutID, "", "", wfEnumDataSources.wfDataSourceDefault)
+                otmp2 = DataMethods.grsGetDBRecordset(oClientInfo, "DesignerID", "tdCMSLayouts", "LayoutID=" & lLayoutID, "", "", wfEnumDataSources.wfDataSourceData)
                 Do Until otmp2.EOF
                     oInfo.bAppend("<Print" & otmp2.Fields("DesignerID").lValue & ">")
                     oInfo.bAppend(Section.gsSectionExport(oClientInfo, otmp2.Fields("DesignerID").lValue))
@@ -874,7 +874,7 @@ Public Class ExportSiteGroup
         Dim ldataViewID As Integer
 
         For Each iDSitetype In mcolSiteTypes
-            ldataViewID = DataMethods.glGetDBValue(oClientInfo, "DataView", "tdCMSDataViews", "SiteTypeID=" & iDSitetype, 0, wfEnumDataSources.wfDataSourceDefault)
+            ldataViewID = DataMethods.glGetDBValue(oClientInfo, "DataView", "tdCMSDataViews", "SiteTypeID=" & iDSitetype, 0, wfEnumDataSources.wfDataSourceData)
             If ldataViewID <> 0 Then
                 oInfo.bAppend(DataViewTools.gsXMLExportDataView(oClientInfo, ldataViewID))
 
@@ -882,7 +882,7 @@ Public Class ExportSiteGroup
 
         Next
         For Each iDSitetype In mcolSearchDefinitions
-            ldataViewID = DataMethods.glGetDBValue(oClientInfo, "UserDataViewID", "tdCMSBusinessSearchDefinitions", "DefinitionID=" & iDSitetype, 0, wfEnumDataSources.wfDataSourceDefault)
+            ldataViewID = DataMethods.glGetDBValue(oClientInfo, "UserDataViewID", "tdCMSBusinessSearchDefinitions", "DefinitionID=" & iDSitetype, 0, wfEnumDataSources.wfDataSourceData)
             If ldataViewID <> 0 Then
                 oInfo.bAppend(DataViewTools.gsXMLExportDataView(oClientInfo, ldataViewID))
 
@@ -904,9 +904,9 @@ Public Class ExportSiteGroup
     Private Sub mCopyImages(ByVal oClientInfo As ClientInfo, ByVal sTarget As String, ByVal sTemplate As String, ByVal lSiteGroupID As Integer)
         Dim sSiteGroupTree As String
         Dim oTmp As Recordset
-        sSiteGroupTree = DataMethods.gsGetDBValue(oClientInfo, "SiteGroupTree", "tdCMSSiteGroups", "SiteGroupID=" & lSiteGroupID, "", wfEnumDataSources.wfDataSourceDefault)
+        sSiteGroupTree = DataMethods.gsGetDBValue(oClientInfo, "SiteGroupTree", "tdCMSSiteGroups", "SiteGroupID=" & lSiteGroupID, "", wfEnumDataSources.wfDataSourceData)
 
-        oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "i.[Image]", "tdCMSImages i INNER JOIN tdCMSContents c ON i.ContentID=c.ContentID INNER JOIN tdCMSSiteGroupContents sc ON sc.ContentID=c.ContentID INNER JOIN tdCMSSiteGroups sg ON sg.SiteGroupID=sc.SiteGroupID AND SiteGroupTree LIKE " & DataTools.gsStr2Sql(sSiteGroupTree & "%"), "i.[Image] IS NOT NULL", "i.[Image]", "", wfEnumDataSources.wfDataSourceDefault)
+        oTmp = DataMethods.grsGetDBRecordset(oClientInfo, "i.[Image]", "tdCMSImages i INNER JOIN tdCMSContents c ON i.ContentID=c.ContentID INNER JOIN tdCMSSiteGroupContents sc ON sc.ContentID=c.ContentID INNER JOIN tdCMSSiteGroups sg ON sg.SiteGroupID=sc.SiteGroupID AND SiteGroupTree LIKE " & DataTools.gsStr2Sql(sSiteGroupTree & "%"), "i.[Image] IS NOT NULL", "i.[Image]", "", wfEnumDataSources.wfDataSourceData)
 
         Dim sSourceName As String
         Dim sTargetName As String

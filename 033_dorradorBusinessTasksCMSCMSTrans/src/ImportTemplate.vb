@@ -61,7 +61,7 @@ Public Class ImportTemplate
                              ByVal lMainLayoutContentTypeID As Integer, _
                              ByVal sTemplate As String) As Boolean
 
-        Dim sTemplatePath As String = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "TemplatePath", "tsCMSContentTemplates", "TemplateName=" & dorrador.Sys.Data.DataTools.gsStr2Sql(sTemplate), String.Empty, PublicEnums.wfEnumDataSources.wfSystemData)
+        Dim sTemplatePath As String = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "TemplatePath", "tsCMSContentTemplates", "TemplateName=" & dorrador.Sys.Data.DataTools.gsStr2Sql(sTemplate), String.Empty, PublicEnums.wfEnumDataSources.wfDataSourceData)
         Dim oXml As New dorrador.Sys.Xml.XmlDocument()
 
 
@@ -162,7 +162,7 @@ Public Class ImportTemplate
                             "*", _
                             "tsCMSTransfer", _
                             "CMSTable=" & dorrador.Sys.Data.DataTools.gsStr2Sql(sTempTable), , , _
-                            PublicEnums.wfEnumDataSources.wfSystemData)
+                            PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             For Each oNode In oTableNode.selectNodes("RECORD")
 
@@ -301,7 +301,7 @@ NextSubTable:
                                 "*", _
                                 "tsCMSTransfer", _
                                 "CMSTable=" & dorrador.Sys.Data.DataTools.gsStr2Sql(sTempTable), , , _
-                                PublicEnums.wfEnumDataSources.wfSystemData)
+                                PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                 If Not rs.EOF Then
                     sKeyField = rs("KeyField").sValue

@@ -10,7 +10,7 @@ Public Class MBMFunctions
 
         ' Only templates listed here can be imported. The per-client record is read from
         ' tdCMSTransferTemplates below.
-        Dim osgrec As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oclientinfo, "*", "tsCMSTransferTemplates", "TransferTemplateName=" & Sys.Data.DataTools.gsStr2Sql(sTransferTemplateName), "", "", Sys.Data.PublicEnums.wfEnumDataSources.dsSystem)
+        Dim osgrec As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oclientinfo, "*", "tsCMSTransferTemplates", "TransferTemplateName=" & Sys.Data.DataTools.gsStr2Sql(sTransferTemplateName), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If osgrec.EOF = True Then
             sErrMessage = Sys.Main.Dictionary.gsTranslate(oclientinfo, "Diese Version unterstützt den Mobile Business Manager nicht.")
             oclientinfo.oErrors.bAdd(sErrMessage)

@@ -35,7 +35,7 @@ Public Class Workplace
             'Hole die SiteGroupID
             iSiteGroupID = DataMethods.glGetDBValue(oClientInfo, _
                                     "SiteGroupID", "tdCMSSiteGroups", _
-                                    "SiteGroupDesc=" & DataTools.gsStr2Sql("System_Workplace"), 0, wfEnumDataSources.wfDBConnection)
+                                    "SiteGroupDesc=" & DataTools.gsStr2Sql("System_Workplace"), 0, wfEnumDataSources.wfDataSourceData)
 
             ' A result of 0 means no System_Workplace site group exists yet, so one is created
             ' and hung under the root node "0".
@@ -75,7 +75,7 @@ Public Class Workplace
                 "TargetSiteGroupID > 0 AND TemplateBaseName=" & DataTools.gsStr2Sql("System_Workplace"), _
                 "", _
                 "", _
-                wfEnumDataSources.wfDBConnection)
+                wfEnumDataSources.wfDataSourceData)
 
             While Not rs.EOF
 
@@ -85,7 +85,7 @@ Public Class Workplace
                             "TransferTemplateName=" & DataTools.gsStr2Sql(rs.Fields("TransferTemplateName").sValue), _
                             String.Empty, _
                             String.Empty, _
-                            wfEnumDataSources.wfCache)
+                            wfEnumDataSources.wfDataSourceData)
 
                 ' A template without a row in tsWorkplaceTransferTemplates aborts the whole
                 ' run, which also rolls back a site group created above.
@@ -95,11 +95,11 @@ Public Class Workplace
                 End If
 
                 sTransferTemplateDesc = DataMethods.gsGetDBValue(oClientInfo, "TransferTemplateDesc", "tsCMSTransferTemplates" _
-                                , "TransferTemplateName=" & DataTools.gsStr2Sql(rs.Fields("TransferTemplateName").sValue), String.Empty, wfEnumDataSources.wfCache)
+                                , "TransferTemplateName=" & DataTools.gsStr2Sql(rs.Fields("TransferTemplateName").sValue), String.Empty, wfEnumDataSources.wfDataSourceData)
 
                 ' The page name equals the template name, so each template yields at most one
                 ' page and a rerun updates it instead of adding a duplicate.
-                If Not DataMethods.gbDBExists(oClientInfo, "PageName", "tdWorkplacePages", "PageName=" & DataTools.gsStr2Sql(rs.Fields("TransferTemplateName").sValue), wfEnumDataSources.wfDBConnection) Then
+                If Not DataMethods.gbDBExists(oClientInfo, "PageName", "tdWorkplacePages", "PageName=" & DataTools.gsStr2Sql(rs.Fields("TransferTemplateName").sValue), wfEnumDataSources.wfDataSourceData) Then
 
                     'Arbeitsplatz in tdWorkplacePages anlegen
                     If AspWorkplace.gbAddWorkplacePage(oClientInfo, _
@@ -152,19 +152,19 @@ Public Class Workplace
 
             'Standart Arbeitsplätze den Usern zuordnen
             iPageID = DataMethods.glGetDBValue(oClientInfo, "TargetSiteGroupID", "tdCMSTransferTemplates", _
-                         "TransferTemplateName=" & DataTools.gsStr2Sql("WorkplaceMyWorkplace"), 0, wfEnumDataSources.wfDBConnection)
+                         "TransferTemplateName=" & DataTools.gsStr2Sql("WorkplaceMyWorkplace"), 0, wfEnumDataSources.wfDataSourceData)
 
             ' iSiteGroupID is reused: from here on it names the top level "Arbeitsplatz" group
             ' (SiteGroupTree IS NULL), not System_Workplace.
             iSiteGroupID = DataMethods.glGetDBValue(oClientInfo, "SiteGroupID", "tdCMSSiteGroups", _
                                                     "SiteGroupDesc=" & DataTools.gsStr2Sql("Arbeitsplatz") _
-                                                    & " AND SiteGroupTree IS NULL", 0, wfEnumDataSources.wfDBConnection)
+                                                    & " AND SiteGroupTree IS NULL", 0, wfEnumDataSources.wfDataSourceData)
 
             If iPageID > 0 And iSiteGroupID > 0 Then
 
                 rs = DataMethods.grsGetDBRecordset(oClientInfo, "tdCMSSites.SiteID,tdCMSSites.SiteDesc", "tdCMSSiteGroupSites INNER JOIN " & _
                                                    "tdCMSSites ON tdCMSSites.SiteID=tdCMSSiteGroupSites.SiteID", "tdCMSSiteGroupSites.SiteGroupID=" & iSiteGroupID, _
-                                                   "", "", wfEnumDataSources.wfDBConnection)
+                                                   "", "", wfEnumDataSources.wfDataSourceData)
 
                 While Not rs.EOF
 
@@ -181,7 +181,7 @@ Public Class Workplace
                     ' Users who already have the page are skipped, so repeated runs do not add
                     ' it twice.
                     If Not DataMethods.gbDBExists(oClientInfo, "CMSSiteID", "tdWorkplacePageUsers", "UserName=" & DataTools.gsStr2Sql(sSiteDesc) & _
-                                                  " AND PageName=" & DataTools.gsStr2Sql("WorkplaceMyWorkplace"), wfEnumDataSources.wfDBConnection) Then
+                                                  " AND PageName=" & DataTools.gsStr2Sql("WorkplaceMyWorkplace"), wfEnumDataSources.wfDataSourceData) Then
 
                         'Arbeitsplatz dem User zuordnen
                         If AspWorkplace.gbAddWorkplacePageUser(oClientInfo, _
@@ -258,7 +258,7 @@ Public Class WorkplaceUpdate
                 "TransferTemplateName=" & DataTools.gsStr2Sql(sParams) & " AND TemplateBaseName=" & DataTools.gsStr2Sql("System_Workplace"), _
                 "", _
                 "", _
-                wfEnumDataSources.wfDBConnection)
+                wfEnumDataSources.wfDataSourceData)
 
             ' An unknown template name, or one whose base name is not System_Workplace,
             ' changes nothing and reports no error.
@@ -270,7 +270,7 @@ Public Class WorkplaceUpdate
                             "TransferTemplateName=" & DataTools.gsStr2Sql(rs.Fields("TransferTemplateName").sValue), _
                             String.Empty, _
                             String.Empty, _
-                            wfEnumDataSources.wfCache)
+                            wfEnumDataSources.wfDataSourceData)
 
                 ' Missing configuration in tsWorkplaceTransferTemplates rolls back and sets
                 ' bError.
@@ -280,12 +280,12 @@ Public Class WorkplaceUpdate
                 End If
 
                 sTransferTemplateDesc = DataMethods.gsGetDBValue(oClientInfo, "TransferTemplateDesc", "tsCMSTransferTemplates" _
-                                , "TransferTemplateName=" & DataTools.gsStr2Sql(rs.Fields("TransferTemplateName").sValue), String.Empty, wfEnumDataSources.wfCache)
+                                , "TransferTemplateName=" & DataTools.gsStr2Sql(rs.Fields("TransferTemplateName").sValue), String.Empty, wfEnumDataSources.wfDataSourceData)
 
                 ' Only an existing page is updated, this time with description, target site
                 ' group, Changeable, PageIndex and Edition; no page is created and no grants
                 ' or hierarchy entries are touched.
-                If DataMethods.gbDBExists(oClientInfo, "PageName", "tdWorkplacePages", "PageName=" & DataTools.gsStr2Sql(rs.Fields("TransferTemplateName").sValue), wfEnumDataSources.wfDBConnection) Then
+                If DataMethods.gbDBExists(oClientInfo, "PageName", "tdWorkplacePages", "PageName=" & DataTools.gsStr2Sql(rs.Fields("TransferTemplateName").sValue), wfEnumDataSources.wfDataSourceData) Then
                     'nur update
                     If AspWorkplace.gbUpdateWorkplacePage(oClientInfo, _
                                                    rs.Fields("TransferTemplateName").sValue, _

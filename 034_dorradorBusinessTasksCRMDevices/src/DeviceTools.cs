@@ -16,7 +16,7 @@ namespace dorrador.BusinessTasks.CRM.Devices
         /// <returns></returns>
         public static bool gbIsDeviceDimension(ClientInfo oClientInfo, Int32 lDimensionID)
         {
-            Boolean bIsDevice = DataMethods.gbGetDBValue(oClientInfo, "IsDevice", "tdDimensions", "DimensionID=" + lDimensionID.ToString(),false,PublicEnums.wfEnumDataSources.wfUserTables);
+            Boolean bIsDevice = DataMethods.gbGetDBValue(oClientInfo, "IsDevice", "tdDimensions", "DimensionID=" + lDimensionID.ToString(),false,PublicEnums.wfEnumDataSources.wfDataSourceData);
             return bIsDevice;
         }
 
@@ -63,7 +63,7 @@ namespace dorrador.BusinessTasks.CRM.Devices
                 Int32 lDeviceID = DataMethods.glGetDBValue(oClientInfo, "d.DeviceID",
                     "tdSerialNumbers sn INNER JOIN tdDimensions dim ON sn.DimensionID=dim.DimensionID AND dim.IsDevice=-1 INNER JOIN tdDevices d ON sn.ProductID=d.ProductID AND sn.SerialNumber=d.DeviceNumber",
                     "sn.IdentGroup=" + lIdentGroup.ToString() + " AND sn.ProductID=" + lProductID.ToString() + " AND sn.DimensionID=" + lDimensionID.ToString(),
-                    0,PublicEnums.wfEnumDataSources.wfUserTables);
+                    0,PublicEnums.wfEnumDataSources.wfDataSourceData);
                 return lDeviceID;
             }
             catch (Exception ex)
@@ -90,7 +90,7 @@ namespace dorrador.BusinessTasks.CRM.Devices
                 Int32 lDeviceID = DataMethods.glGetDBValue(oClientInfo, "d.DeviceID",
                     "tdSerialNumbers sn INNER JOIN tdDimensions dim ON sn.DimensionID=dim.DimensionID AND dim.IsDevice=-1 INNER JOIN tdDevices d ON sn.ProductID=d.ProductID AND sn.SerialNumber=d.DeviceNumber",
                     "sn.SerialNumber=" + DataTools.gsStr2Sql(sSerialNumber) + " AND sn.ProductID=" + lProductID.ToString() + " AND sn.DimensionID=" + lDimensionID.ToString(), 
-                    0, PublicEnums.wfEnumDataSources.wfUserTables);
+                    0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 return lDeviceID;
             }
             catch (Exception ex)

@@ -84,7 +84,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 this.mUnlockFolder(oClientInfo, mainFolderId);
                 return false;
@@ -124,7 +124,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     // For a timer-driven run the selected folder itself is only synced when its
                     // own Synchronize column is set; subfolders are always filtered by that column
                     // below.
-                    if (!bTimerService || DataMethods.gbGetDBValue(oClientInfo, "Synchronize", "tdMailFolders", "MailFolderID=" + lFolderID.ToString(), false, wfEnumDataSources.ewsConfiguration))
+                    if (!bTimerService || DataMethods.gbGetDBValue(oClientInfo, "Synchronize", "tdMailFolders", "MailFolderID=" + lFolderID.ToString(), false, wfEnumDataSources.wfDataSourceData))
                     {
                         list.Add(obj3);
                     }
@@ -164,8 +164,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent("Error SyncFolder: " + lFolderID.ToString() + " " + exception.Message, wfEnumEventLogEntryTypes.ErrorEvent);
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent("Error SyncFolder: " + lFolderID.ToString() + " " + exception.Message, wfEnumEventLogEntryTypes.Error);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -211,7 +211,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 }
                 catch (Exception exception)
                 {
-                    oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                    oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                     oClientInfo.oErrors.bAdd(exception.Message);
                 }
                 finally
@@ -224,7 +224,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception2)
             {
-                oClientInfo.LogSysEvent(exception2.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception2.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception2.Message);
                 this.mUnlockFolder(oClientInfo, mainFolderId);
                 return false;
@@ -260,7 +260,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 this.mUnlockFolder(oClientInfo, mainFolderId);
                 return false;
@@ -287,7 +287,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -310,7 +310,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 string sErrMessage = null;
                 if (!SysEvents.gbRaiseAfterEvent(oClientInfo, "EntityDelete", "IncomeFolders", lInsertFolderID.ToString(), ref sErrMessage))
@@ -339,12 +339,12 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     }
                     else
                     {
-                        string sType = DataMethods.gsGetDBValue(oClientInfo, "MailFolderType", "tdMailFolders", "MailFolderID=" + lBaseFolderID.ToString(), "", wfEnumDataSources.ewsConfiguration);
+                        string sType = DataMethods.gsGetDBValue(oClientInfo, "MailFolderType", "tdMailFolders", "MailFolderID=" + lBaseFolderID.ToString(), "", wfEnumDataSources.wfDataSourceData);
                         // A sibling of an mfEWS folder would sit beside the mailbox root itself,
                         // so such folders may only be inserted as subfolders.
                         if (string.Equals(sType, "mfEWS"))
                         {
-                            oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Ordner sollten nur als Unterordner einem Ews-Hauptpostfach zugewiesen werden dürfen"), "", wfEnumErrorTypes.FunctionError, 0);
+                            oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Ordner sollten nur als Unterordner einem Ews-Hauptpostfach zugewiesen werden dürfen"), "", wfEnumErrorTypes.wfErrorTypeError, 0);
                             return false;
                         }
                         lParentID = EwsDBFunctions.mlGetParentFolderId(oClientInfo, lBaseFolderID);
@@ -367,7 +367,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Der Ordner kann nicht gelöscht werden"));
                 return false;
             }
@@ -383,8 +383,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 // A folder configured elsewhere as the sent folder of an outgoing mailbox
                 // (IMAPOutgoingMailFolderID) may not be removed; the check only counts when that
                 // referencing folder still exists.
-                int num = DataMethods.glGetDBValue(oClientInfo, "MailFolderID", "tdMailFolderProperties", "PropertyName='IMAPOutgoingMailFolderID' AND PropertyValue=" + lFolderID.gs2Sql(), 0, wfEnumDataSources.ewsConfiguration);
-                if (((num > 0) && DataMethods.gbDBExists(oClientInfo, "MailFolderID", "tdMailFolders", "MailFolderID=" + num.ToString(), wfEnumDataSources.ewsConfiguration)))
+                int num = DataMethods.glGetDBValue(oClientInfo, "MailFolderID", "tdMailFolderProperties", "PropertyName='IMAPOutgoingMailFolderID' AND PropertyValue=" + lFolderID.gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
+                if (((num > 0) && DataMethods.gbDBExists(oClientInfo, "MailFolderID", "tdMailFolders", "MailFolderID=" + num.ToString(), wfEnumDataSources.wfDataSourceData)))
                 {
                     oFolder = EwsDBFunctions.goLoadFolderProperties(oClientInfo, num);
                     oClientInfo.oErrors.bAdd(string.Format(Dictionary.gsTranslate(oClientInfo, "Der Ordner '{0}' ist beim Postausgang '{1}' als Gesendet-Postfach hinterlegt und kann deshalb nicht enfernt werden."), oFolder.get_sProp("MailFolderName", ""), oFolder.get_sProp("EMail", "")));
@@ -428,7 +428,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Der Ordner kann nicht umbenannt werden"));
                 return false;
             }
@@ -442,7 +442,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 return false;
             }
@@ -488,7 +488,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -511,7 +511,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 return false;
             }
@@ -548,7 +548,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                             }
                             catch (Exception exception)
                             {
-                                info.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                                info.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                             }
                         }
                     }
@@ -556,7 +556,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception2)
             {
-                info.LogSysEvent(exception2.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                info.LogSysEvent(exception2.ToString(), wfEnumEventLogEntryTypes.Error);
                 info.oErrors.bAdd(exception2.Message);
             }
             finally
@@ -583,7 +583,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -706,7 +706,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -734,7 +734,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -788,7 +788,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -883,7 +883,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -917,7 +917,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -982,7 +982,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 return false;
             }
@@ -1010,7 +1010,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 return false;
             }
@@ -1035,7 +1035,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -1098,7 +1098,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 return false;
             }
@@ -1131,7 +1131,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -1217,7 +1217,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 return false;
             }
@@ -1242,7 +1242,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 return false;
             }
@@ -1270,7 +1270,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 return false;
             }
@@ -1301,7 +1301,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 return false;
             }
@@ -1330,7 +1330,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 return false;
             }
@@ -1355,7 +1355,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 return false;
             }
@@ -1385,7 +1385,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -1423,7 +1423,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -1448,7 +1448,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -1484,7 +1484,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
@@ -1523,7 +1523,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 // also written to the folder's mail error log with the subject.
                 string str2 = Dictionary.gsTranslate(oClientInfo, "Betreff") + ": " + oMailMessage.Subject + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, "Fehler") + ": " + exception.Message;
                 MailTools.MailTools.gbAddMailErrorLog(oClientInfo, lFolderID, str2, Dictionary.gsTranslate(oClientInfo, "Fehler bei Mailversand"));
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
         }
@@ -1555,7 +1555,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             }
             catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.ErrorEvent);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
                 return false;
             }

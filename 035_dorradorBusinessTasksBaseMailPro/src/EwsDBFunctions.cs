@@ -64,7 +64,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             return DataMethods.glGetDBValue(oClientInfo, "MailFolderID", "tdMailFolderProperties",
                         "MailFolderID in (select MailFolderID from tdMailFolderProperties where PropertyName='" + Models.EWSProperties.EwsInboxFolder + "' AND PropertyValue='-1')" +
                         " AND PropertyName='" + Models.EWSProperties.RootFolderID + "' AND PropertyValue='" + lMainFolderID.ToString() + "'",
-                        0, PublicEnums.wfEnumDataSources.OnlineOnly);
+                        0, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         /// <summary>
@@ -89,7 +89,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     return lMFID;
                 
                 string sOwner = FolderFunctions.gsGetFolderOwner(oClientInfo, lFolderID);
-                string sFT = DataMethods.gsGetDBValue(oClientInfo, "FolderTree", "tdMailFolderTrees", "MailFolderID=" + lFolderID.ToString() + " AND Owner=" + sOwner.gs2Sql(), "", PublicEnums.wfEnumDataSources.OnlineOnly);
+                string sFT = DataMethods.gsGetDBValue(oClientInfo, "FolderTree", "tdMailFolderTrees", "MailFolderID=" + lFolderID.ToString() + " AND Owner=" + sOwner.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 string fts = sFT;
                 string sWhereMFT = "tdMailFolders.MailFolderType='" + Models.EnumProvider.mfEWS.ToString() +
                     "' AND tdMailFolders.Owner=" + sOwner.gs2Sql();
@@ -107,7 +107,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     lMFID = DataMethods.glGetDBValue(oClientInfo, "tdMailFolders.MailFolderID", "tdMailFolders INNER JOIN tdMailFolderTrees ON " +
                         "tdMailFolders.MailFolderID=tdMailFolderTrees.MailFolderID AND " +
                         "tdMailFolders.Owner=tdMailFolderTrees.Owner",
-                        DataTools.gsClauseAnd(sWhereMFT, "tdMailFolderTrees.FolderTree=" + fts.gs2Sql()), 0, PublicEnums.wfEnumDataSources.OnlineOnly);
+                        DataTools.gsClauseAnd(sWhereMFT, "tdMailFolderTrees.FolderTree=" + fts.gs2Sql()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
 
                 if (lMFID > 0)
@@ -131,14 +131,14 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             DynamicObject doDest = FolderFunctions.goLoadFolderProperties(oClientInfo, lFolderID);
             // The folder name lives in tdMailFolders rather than in the property table, so it is
             // added to the loaded properties here; an unknown folder gets an empty name.
-            doDest.set_Prop("MailFolderName", DataMethods.gsGetDBValue(oClientInfo, "MailFolderName", "tdMailFolders", "MailFolderID=" + lFolderID.ToString(), "", PublicEnums.wfEnumDataSources.OnlineOnly));
+            doDest.set_Prop("MailFolderName", DataMethods.gsGetDBValue(oClientInfo, "MailFolderName", "tdMailFolders", "MailFolderID=" + lFolderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData));
 
             return doDest;
         }
 
         internal static string msGetEwsFolderId(ClientInfo oClientInfo, int lFolderID)
         {
-            return DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", "PropertyName='" + Models.EWSProperties.EwsFolderId + "' AND MailFolderID=" + lFolderID.ToString(), "", PublicEnums.wfEnumDataSources.OnlineOnly);
+            return DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", "PropertyName='" + Models.EWSProperties.EwsFolderId + "' AND MailFolderID=" + lFolderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         internal static string msGetEwsParentFolderId(ClientInfo oClientInfo, int lFolderID)
@@ -147,13 +147,13 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             // string when the folder has no parent or the parent has no Exchange id.
             return DataMethods.gsGetDBValue(oClientInfo, "p.PropertyValue",
                 "tdMailFolderProperties p INNER JOIN tdMailFolders f ON p.MailFolderID=f.ParentFolderID AND p.PropertyName='" + Models.EWSProperties.EwsFolderId + "'",
-                "f.MailFolderID=" + lFolderID.ToString(), "", PublicEnums.wfEnumDataSources.OnlineOnly);
+                "f.MailFolderID=" + lFolderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         internal static int mlGetParentFolderId(ClientInfo oClientInfo, int lFolderID)
         {
            // Returns 0 when the folder does not exist.
-           return DataMethods.glGetDBValue(oClientInfo, "ParentFolderID", "tdMailFolders", "MailFolderID=" + lFolderID.ToString(), 0, PublicEnums.wfEnumDataSources.OnlineOnly);
+           return DataMethods.glGetDBValue(oClientInfo, "ParentFolderID", "tdMailFolders", "MailFolderID=" + lFolderID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
     }
 }

@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Reporting.MapReports {
 			wfSysDataMethods.glDBUpdate(oClientInfo, "tdAddresses", "Country=" + strCountryCode.gs2Sql(), "Country IS NULL OR Country=''");
 			// Addresses whose country has no row in tdCountries are never picked. Inactive rows
 			// come first, then the newest IDs.
-			NonDisposingRs rsr = DataMethods.grsGetDBRecordset(oClientInfo, "TOP 20 AddressID,Street,PostalCode,City,CountryDesc", "tdAddresses a INNER JOIN tdCountries c on a.Country=c.CountryID", "PostalCode IS NOT NULL AND MapLat IS NULL AND MapLng IS NULL", "", "InActive DESC, AddressID DESC", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDatabase);
+			NonDisposingRs rsr = DataMethods.grsGetDBRecordset(oClientInfo, "TOP 20 AddressID,Street,PostalCode,City,CountryDesc", "tdAddresses a INNER JOIN tdCountries c on a.Country=c.CountryID", "PostalCode IS NOT NULL AND MapLat IS NULL AND MapLng IS NULL", "", "InActive DESC, AddressID DESC", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rsr.EOF)
 			{
 				Decimal cAddressLat = new Decimal();

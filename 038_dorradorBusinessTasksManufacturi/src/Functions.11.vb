@@ -464,7 +464,7 @@ Partial Public Class Functions
 			' added and False is returned.
 			If Not SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ProductionOrder", "FinalizeProductionOrder", "", oEventObj, strReport) Then
 				bRetVal = False
-				oClientInfo.oErrors.bAdd(0, "Error in wfProductionOrder.Functions.gbFinalizeProductionOrder BeforeEventCall:" & strReport, "", wfEnumErrorTypes.wfError, 0)
+				oClientInfo.oErrors.bAdd(0, "Error in wfProductionOrder.Functions.gbFinalizeProductionOrder BeforeEventCall:" & strReport, "", wfEnumErrorTypes.wfErrorTypeError, 0)
 				GoTo functionReturn
 			End If
 
@@ -507,7 +507,7 @@ Partial Public Class Functions
 			' A failing after-event only adds an error; the return value keeps the outcome of
 			' the finalization.
 			If Not SysEvents.gbRaiseAfterEventObject(oClientInfo, "ProductionOrder", "FinalizeProductionOrder", "", oEventObj, strReport) Then
-				oClientInfo.oErrors.bAdd(0, "Error in wfProductionOrder.Functions.gbFinalizeProductionOrder AfterEventCall:" & strReport, "", wfEnumErrorTypes.wfError, 0)
+				oClientInfo.oErrors.bAdd(0, "Error in wfProductionOrder.Functions.gbFinalizeProductionOrder AfterEventCall:" & strReport, "", wfEnumErrorTypes.wfErrorTypeError, 0)
 			End If
 
 		Catch e As Exception

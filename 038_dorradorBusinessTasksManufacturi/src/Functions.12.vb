@@ -57,7 +57,7 @@ Partial Public Class Functions
                   "StatePosTimeID=" & CStr(lStateTimeID), _
                   "", _
                   "", _
-                  PublicEnums.wfEnumDataSources.doRunTime)
+                  PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                 If Not oRecordset.EOF() Then
                     lPosTimeID = oRecordset.fields("PosTimeID").lValue
@@ -124,7 +124,7 @@ Partial Public Class Functions
             "ProductionOrderID,ProductionOrderPosID",
             "tdProductionOrderPositionStateTimes inner join tdProductionOrderPositionStates on tdProductionOrderPositionStateTimes.ProductionOrderPosStateID = tdProductionOrderPositionStates.ProductionOrderPositionStateID",
             "StatePosTimeID = " & CInt(lOldStateTimeID),
-            "", "", PublicEnums.wfEnumDataSources.doRunTime)
+            "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
         ' If recalculating the costs fails, the function returns False, but the time rows
         ' written above stay as saved.
         If Not oRs.EOF Then
@@ -157,7 +157,7 @@ Partial Public Class Functions
             "inner join tdComponentPosExternalProductionTypes on tdComponentPosExternalProductionTypes.externalproductiontypeID= tdProductionOrderPositions.ExternalProduction"
         sWhere = "tdProductionOrders.ProductionOrderID=" & lProductionOrderID
         ' The value is read through the cache and converted with gbCBool.
-        gbIsExternalProductionOrder = Sys.Tools.DataTypeFunctions.gbCBool(DataMethods.gsGetDBValueCache(oClientInfo, sFields, sTables, sWhere, "", PublicEnums.wfEnumDataSources.doRunTime))
+        gbIsExternalProductionOrder = Sys.Tools.DataTypeFunctions.gbCBool(DataMethods.gsGetDBValueCache(oClientInfo, sFields, sTables, sWhere, "", PublicEnums.wfEnumDataSources.wfDataSourceData))
     End Function
 
     ''' <summary>
@@ -175,7 +175,7 @@ Partial Public Class Functions
         sTables = "tdComponentPosExternalProductionTypes"
         ' Information-only types never match this filter, so they give False here.
         sWhere = "ExternalProductionTypeID=" & lExternalTypeID & " AND IsInformation=0"
-        gbIsExternalProduction = Sys.Tools.DataTypeFunctions.gbCBool(DataMethods.gsGetDBValueCache(oClientInfo, sFields, sTables, sWhere, "", PublicEnums.wfEnumDataSources.doRunTime))
+        gbIsExternalProduction = Sys.Tools.DataTypeFunctions.gbCBool(DataMethods.gsGetDBValueCache(oClientInfo, sFields, sTables, sWhere, "", PublicEnums.wfEnumDataSources.wfDataSourceData))
     End Function
 
     ''' <summary>
@@ -197,7 +197,7 @@ Partial Public Class Functions
         ' type's IsExternalProduction value, so an information type with that flag cleared
         ' still gives False.
         sWhere = "ExternalProductionTypeID=" & lExternalTypeID & " AND IsInformation=-1"
-        gbIsExternalProductionInformation = Sys.Tools.DataTypeFunctions.gbCBool(DataMethods.gsGetDBValueCache(oClientInfo, sFields, sTables, sWhere, "", PublicEnums.wfEnumDataSources.doRunTime))
+        gbIsExternalProductionInformation = Sys.Tools.DataTypeFunctions.gbCBool(DataMethods.gsGetDBValueCache(oClientInfo, sFields, sTables, sWhere, "", PublicEnums.wfEnumDataSources.wfDataSourceData))
     End Function
 
     ''' <summary>
@@ -222,7 +222,7 @@ Partial Public Class Functions
                 For Each oPOMember In oPOMembers
                     ' An OrderID of 0 means the position has no external production order and
                     ' is skipped.
-                    lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdExternalProductionOrderPos", "ProductionOrderPosID=" & CStr(oPOMember.lProp("ProductionOrderPosID")), 0, PublicEnums.wfEnumDataSources.doRunTime)
+                    lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdExternalProductionOrderPos", "ProductionOrderPosID=" & CStr(oPOMember.lProp("ProductionOrderPosID")), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
                     If lOrderID <> 0 Then
                         If colOrderIDs Is Nothing Then
                             colOrderIDs = New Sys.Tools.Collection
@@ -292,7 +292,7 @@ Partial Public Class Functions
                "ProductionOrderID=" & lProductionOrderID, _
                "", _
                "", _
-               PublicEnums.wfEnumDataSources.doRunTime)
+               PublicEnums.wfEnumDataSources.wfDataSourceData)
             If Not oRecordset.EOF Then
                 lSessionID = oRecordset.fields("StockSessionID").lValue
                 ' The session description is the translated order label followed by the order
@@ -342,7 +342,7 @@ Partial Public Class Functions
                    "ProductionOrderPosID=" & lProductionOrderPosID, _
                    "", _
                    "", _
-                   PublicEnums.wfEnumDataSources.doRunTime)
+                   PublicEnums.wfEnumDataSources.wfDataSourceData)
                 If oRecordset.EOF Then
                     GoTo EndOfFunction
                 Else
@@ -360,7 +360,7 @@ Partial Public Class Functions
                    "ProductionOrderID=" & lProductionOrderID, _
                    "", _
                    "", _
-                   PublicEnums.wfEnumDataSources.doRunTime)
+                   PublicEnums.wfEnumDataSources.wfDataSourceData)
                 If oRecordset.EOF Then
                     GoTo EndOfFunction
                 Else
@@ -533,7 +533,7 @@ EndOfFunction:
             ' A compare result with fewer than two ';'-separated parts counts as a mismatch.
             ' An application error is added, and nothing has been written yet.
             If result_elements.Length < 2 Then
-                oClientInfo.oErrors.bAdd(0, "wfProductionOrder.Functions.gbCombineProductionOrders ProductionOrders not equal SourceID:" & lSourceProductionOrderID & " <-> TargetID:" & lTargetProductionOrderID, "", PublicEnums.wfEnumErrorTypes.lApplicationError, 0)
+                oClientInfo.oErrors.bAdd(0, "wfProductionOrder.Functions.gbCombineProductionOrders ProductionOrders not equal SourceID:" & lSourceProductionOrderID & " <-> TargetID:" & lTargetProductionOrderID, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                 Return False
             End If
         Catch ex As Exception

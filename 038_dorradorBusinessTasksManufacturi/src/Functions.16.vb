@@ -52,7 +52,7 @@ Partial Public Class Functions
         Else
             If Not Int(lParentID) = 0 Then
                 rsDependingPositions = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions",
-                                                         "ReferenceProductionOrderID=" & lParentID, , , wfEnumDataSources.wfData)
+                                                         "ReferenceProductionOrderID=" & lParentID, , , wfEnumDataSources.wfDataSourceData)
                 If Not rsDependingPositions.EOF Then
                     ' Only the first position that references the parent is used. Its component
                     ' position type picks the final position state whose quantity counts as taken
@@ -91,7 +91,7 @@ Partial Public Class Functions
             Else
                 sAdditionalSQL = ""
             End If
-            rsStates = grsGetDBRecordset(oClientinfo, "*", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & sAdditionalSQL, , , wfEnumDataSources.wfData)
+            rsStates = grsGetDBRecordset(oClientinfo, "*", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & sAdditionalSQL, , , wfEnumDataSources.wfDataSourceData)
             Do While Not rsStates.EOF
                 If sDeleteSQL <> "" Then
                     sDeleteSQL = sDeleteSQL & " OR "
@@ -132,9 +132,9 @@ Partial Public Class Functions
             sAddTextBefore = Dictionary.gsTranslate(oClientInfo, sAddTextBefore)
             ' A position ID of 0 falls back to the order's own description.
             If lProductionOrderPosID <> Nothing Then
-                Return sAddTextBefore & " " & gsGetDBValue(oClientInfo, "DescriptionText", "tdProductionOrderPositions", "ProductionOrderPosID=" & lProductionOrderPosID, , wfEnumDataSources.wfData)
+                Return sAddTextBefore & " " & gsGetDBValue(oClientInfo, "DescriptionText", "tdProductionOrderPositions", "ProductionOrderPosID=" & lProductionOrderPosID, , wfEnumDataSources.wfDataSourceData)
             Else
-                Return sAddTextBefore & " " & gsGetDBValue(oClientInfo, "Description", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID, , wfEnumDataSources.wfData)
+                Return sAddTextBefore & " " & gsGetDBValue(oClientInfo, "Description", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID, , wfEnumDataSources.wfDataSourceData)
             End If
         Catch ex As Exception
             ' Errors come back as text in the result rather than as an exception.
@@ -298,7 +298,7 @@ Partial Public Class Functions
         Dim rsStates As Recordset
         ' This picks the state with the highest StateIndex reached by the order, not the highest
         ' StateID. It returns 0 when the order has no states.
-        rsStates = grsGetDBRecordset(oClientInfo, "top 1 tdProductionOrderStates.StateID", "tdProductionOrderStates inner join tdProductionStates on tdProductionOrderStates.StateID = tdProductionStates.StateID", "ProductionOrderID=" & lOrderID, , "StateIndex desc", wfEnumDataSources.wfData)
+        rsStates = grsGetDBRecordset(oClientInfo, "top 1 tdProductionOrderStates.StateID", "tdProductionOrderStates inner join tdProductionStates on tdProductionOrderStates.StateID = tdProductionStates.StateID", "ProductionOrderID=" & lOrderID, , "StateIndex desc", wfEnumDataSources.wfDataSourceData)
         If Not rsStates.EOF Then
             Return rsStates.Item("StateID").lValue
         Else
@@ -331,7 +331,7 @@ Partial Public Class Functions
             rsTracing = grsGetDBRecordset(oClientInfo, "*",
                                      "tdProductionOrderSerialChargeReferences",
                                      "TargetVariantID=" & lTargetVariantID &
-                                     " AND TargetIdentGroup=" & lTargetIdentGroup, , , wfEnumDataSources.wfData)
+                                     " AND TargetIdentGroup=" & lTargetIdentGroup, , , wfEnumDataSources.wfDataSourceData)
             Do While Not rsTracing.EOF
                 lLevel = lLevel + 1
                 oNewMember = New DynamicObject
@@ -362,7 +362,7 @@ Partial Public Class Functions
                     oNewMember.set_Prop("TargetVariantDesc",
                                         gsGetDBValue(oClientInfo, "VariantDesc",
                                                      "tdProductVariants",
-                                                     "VariantID=" & rsTracing.Fields("TargetVariantID").lValue, , wfEnumDataSources.wfData))
+                                                     "VariantID=" & rsTracing.Fields("TargetVariantID").lValue, , wfEnumDataSources.wfDataSourceData))
                 Else
                     oNewMember.set_Prop("TargetVariantDesc", "")
                 End If
@@ -371,7 +371,7 @@ Partial Public Class Functions
                     oNewMember.set_Prop("SourceVariantDesc",
                                         gsGetDBValue(oClientInfo, "VariantDesc",
                                                      "tdProductVariants",
-                                                     "VariantID=" & rsTracing.Fields("SourceVariantID").lValue, , wfEnumDataSources.wfData))
+                                                     "VariantID=" & rsTracing.Fields("SourceVariantID").lValue, , wfEnumDataSources.wfDataSourceData))
                 Else
                     oNewMember.set_Prop("SourceVariantDesc", "")
                 End If
@@ -404,18 +404,18 @@ Partial Public Class Functions
                 oNewMember.set_Prop("TargetOrderNumber",
                                 gsGetDBValue(oClientInfo, "OrderNumber",
                                              "tdProductionOrders",
-                                             "ProductionOrderID=" & rsTracing.Fields("TargetProductionOrderID").lValue, , wfEnumDataSources.wfData))
+                                             "ProductionOrderID=" & rsTracing.Fields("TargetProductionOrderID").lValue, , wfEnumDataSources.wfDataSourceData))
 
                 oNewMember.set_Prop("SourceOrderNumber",
                                 gsGetDBValue(oClientInfo, "OrderNumber",
                                              "tdProductionOrders",
-                                             "ProductionOrderID=" & rsTracing.Fields("SourceProductionOrderID").lValue, , wfEnumDataSources.wfData))
+                                             "ProductionOrderID=" & rsTracing.Fields("SourceProductionOrderID").lValue, , wfEnumDataSources.wfDataSourceData))
 
                 If rsTracing.Fields("TargetProductionOrderID").lValue <> Nothing Then
                     oNewMember.set_Prop("TargetPosDesc",
                                         gsGetDBValue(oClientInfo, "DescriptionText",
                                                      "tdProductionOrderPositions",
-                                                     "ProductionOrderPosID=" & rsTracing.Fields("TargetProductionOrderPosID").lValue, , wfEnumDataSources.wfData))
+                                                     "ProductionOrderPosID=" & rsTracing.Fields("TargetProductionOrderPosID").lValue, , wfEnumDataSources.wfDataSourceData))
                 Else
                     oNewMember.set_Prop("TargetPosDesc", "")
                 End If
@@ -424,7 +424,7 @@ Partial Public Class Functions
                     oNewMember.set_Prop("SourcePosDesc",
                                         gsGetDBValue(oClientInfo, "DescriptionText",
                                                      "tdProductionOrderPositions",
-                                                     "ProductionOrderPosID=" & rsTracing.Fields("SourceProductionOrderPosID").lValue, , wfEnumDataSources.wfData))
+                                                     "ProductionOrderPosID=" & rsTracing.Fields("SourceProductionOrderPosID").lValue, , wfEnumDataSources.wfDataSourceData))
                 Else
                     oNewMember.set_Prop("SourcePosDesc", "")
                 End If

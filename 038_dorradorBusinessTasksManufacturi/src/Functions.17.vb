@@ -76,7 +76,7 @@ Partial Public Class Functions
                                               & " AND TargetProductionOrderPosID=" & lTargetProductionOrderPosID _
                                               & " AND TargetVariantID=" & lTargetVariantID _
                                               & " AND TargetIdentGroup=" & lTargetIdentGroup, _
-                                              , , wfEnumDataSources.wfRecordsetSQL)
+                                              , , wfEnumDataSources.wfDataSourceData)
             Dim lSourcePosID As Integer
             Dim lSourceProductID As Integer
             Dim lTargetProductID As Integer
@@ -94,22 +94,22 @@ Partial Public Class Functions
                 ' The target product comes from the target order's component, so it is the same
                 ' for every row.
                 lTargetProductID = glGetDBValue(oClientInfo, "ProductID", "tdProductionOrders inner join tdComponents " & _
-                                " on tdComponents.ComponentID = tdProductionOrders.ComponentID", "ProductionOrderID = " & lTargetProductionOrderID, , wfEnumDataSources.wfRecordsetSQL)
+                                " on tdComponents.ComponentID = tdProductionOrders.ComponentID", "ProductionOrderID = " & lTargetProductionOrderID, , wfEnumDataSources.wfDataSourceData)
 
                 ' The source product is the source position's ReferenceKeyID, and it is only
                 ' looked up for ComponentPosTypeID 2.
-                lSourceProductID = glGetDBValue(oClientInfo, "ReferenceKeyID", "tdProductionOrderPositions", "ProductionOrderPosID = " & lSourcePosID & " and ComponentPosTypeID = 2", , wfEnumDataSources.wfRecordsetSQL)
+                lSourceProductID = glGetDBValue(oClientInfo, "ReferenceKeyID", "tdProductionOrderPositions", "ProductionOrderPosID = " & lSourcePosID & " and ComponentPosTypeID = 2", , wfEnumDataSources.wfDataSourceData)
 
                 ' A variant ID of 0 means no variant; the description stays empty and no lookup is
                 ' made.
                 If rsData.Fields("TargetVariantID").lValue <> 0 Then
-                    oProductionOrderMember.Prop("TargetVariantDesc") = gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" & rsData.Fields("TargetVariantID").lValue, , wfEnumDataSources.wfRecordsetSQL)
+                    oProductionOrderMember.Prop("TargetVariantDesc") = gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" & rsData.Fields("TargetVariantID").lValue, , wfEnumDataSources.wfDataSourceData)
                 Else
                     oProductionOrderMember.Prop("TargetVariantDesc") = ""
                 End If
 
                 If rsData.Fields("SourceVariantID").lValue <> 0 Then
-                    oProductionOrderMember.Prop("SourceVariantDesc") = gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" & rsData.Fields("SourceVariantID").lValue, , wfEnumDataSources.wfRecordsetSQL)
+                    oProductionOrderMember.Prop("SourceVariantDesc") = gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" & rsData.Fields("SourceVariantID").lValue, , wfEnumDataSources.wfDataSourceData)
                 Else
                     oProductionOrderMember.Prop("SourceVariantDesc") = ""
                 End If
@@ -117,29 +117,29 @@ Partial Public Class Functions
                 ' Serial numbers are matched on ident group, variant and product together. An
                 ' ident group of 0 means no serial number, and the lookup is skipped.
                 If rsData.Fields("TargetIdentGroup").lValue <> 0 Then
-                    oProductionOrderMember.Prop("TargetSerialNumber") = gsGetDBValue(oClientInfo, "SerialNumber", "tdSerialNumbers", "IdentGroup=" & rsData.Fields("TargetIdentGroup").lValue & " AND VariantID=" & rsData.Fields("TargetVariantID").lValue & " AND ProductID=" & lTargetProductID, , wfEnumDataSources.wfRecordsetSQL)
+                    oProductionOrderMember.Prop("TargetSerialNumber") = gsGetDBValue(oClientInfo, "SerialNumber", "tdSerialNumbers", "IdentGroup=" & rsData.Fields("TargetIdentGroup").lValue & " AND VariantID=" & rsData.Fields("TargetVariantID").lValue & " AND ProductID=" & lTargetProductID, , wfEnumDataSources.wfDataSourceData)
                 Else
                     oProductionOrderMember.Prop("TargetSerialNumber") = ""
                 End If
 
                 If rsData.Fields("SourceIdentGroup").lValue <> 0 Then
-                    oProductionOrderMember.Prop("SourceSerialNumber") = gsGetDBValue(oClientInfo, "SerialNumber", "tdSerialNumbers", "IdentGroup=" & rsData.Fields("SourceIdentGroup").lValue & " AND VariantID=" & rsData.Fields("SourceVariantID").lValue & " AND ProductID=" & lSourceProductID, , wfEnumDataSources.wfRecordsetSQL)
+                    oProductionOrderMember.Prop("SourceSerialNumber") = gsGetDBValue(oClientInfo, "SerialNumber", "tdSerialNumbers", "IdentGroup=" & rsData.Fields("SourceIdentGroup").lValue & " AND VariantID=" & rsData.Fields("SourceVariantID").lValue & " AND ProductID=" & lSourceProductID, , wfEnumDataSources.wfDataSourceData)
                 Else
                     oProductionOrderMember.Prop("SourceSerialNumber") = ""
                 End If
 
-                oProductionOrderMember.Prop("TargetOrderNumber") = gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" & rsData.Fields("TargetProductionOrderID").lValue, , wfEnumDataSources.wfRecordsetSQL)
-                oProductionOrderMember.Prop("SourceOrderNumber") = gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" & rsData.Fields("SourceProductionOrderID").lValue, , wfEnumDataSources.wfRecordsetSQL)
+                oProductionOrderMember.Prop("TargetOrderNumber") = gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" & rsData.Fields("TargetProductionOrderID").lValue, , wfEnumDataSources.wfDataSourceData)
+                oProductionOrderMember.Prop("SourceOrderNumber") = gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" & rsData.Fields("SourceProductionOrderID").lValue, , wfEnumDataSources.wfDataSourceData)
 
                 ' These descriptions are guarded by the order ID but read by the position ID.
                 If rsData.Fields("TargetProductionOrderID").lValue <> 0 Then
-                    oProductionOrderMember.Prop("TargetPosDesc") = gsGetDBValue(oClientInfo, "DescriptionText", "tdProductionOrderPositions", "ProductionOrderPosID=" & rsData.Fields("TargetProductionOrderPosID").lValue, , wfEnumDataSources.wfRecordsetSQL)
+                    oProductionOrderMember.Prop("TargetPosDesc") = gsGetDBValue(oClientInfo, "DescriptionText", "tdProductionOrderPositions", "ProductionOrderPosID=" & rsData.Fields("TargetProductionOrderPosID").lValue, , wfEnumDataSources.wfDataSourceData)
                 Else
                     oProductionOrderMember.Prop("TargetPosDesc") = ""
                 End If
 
                 If rsData.Fields("SourceProductionOrderID").lValue <> 0 Then
-                    oProductionOrderMember.Prop("SourcePosDesc") = gsGetDBValue(oClientInfo, "DescriptionText", "tdProductionOrderPositions", "ProductionOrderPosID=" & rsData.Fields("SourceProductionOrderPosID").lValue, , wfEnumDataSources.wfRecordsetSQL)
+                    oProductionOrderMember.Prop("SourcePosDesc") = gsGetDBValue(oClientInfo, "DescriptionText", "tdProductionOrderPositions", "ProductionOrderPosID=" & rsData.Fields("SourceProductionOrderPosID").lValue, , wfEnumDataSources.wfDataSourceData)
                 Else
                     oProductionOrderMember.Prop("SourcePosDesc") = ""
                 End If
@@ -251,12 +251,12 @@ EndOfFunction:
                 If bRootCall Then
                     ' SubProductionOrderPosID holds the first child position, or is empty when
                     ' there is none; the recursion below only tests it for nonzero.
-                    rsData = oClientInfo.grsGetDBRecordset("*, (select top 1 productionorderposid from tdProductionOrderPositions as possub where possub.ParentID=tdProductionOrderPositions.productionorderposid) as SubProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderID=" & lParentID & " AND ParentID=0 ", , "PosIndex", wfEnumDataSources.wfRecordsetSQL)
+                    rsData = oClientInfo.grsGetDBRecordset("*, (select top 1 productionorderposid from tdProductionOrderPositions as possub where possub.ParentID=tdProductionOrderPositions.productionorderposid) as SubProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderID=" & lParentID & " AND ParentID=0 ", , "PosIndex", wfEnumDataSources.wfDataSourceData)
                 Else
-                    rsData = oClientInfo.grsGetDBRecordset("*, (select top 1 productionorderposid from tdProductionOrderPositions as possub where possub.ParentID=tdProductionOrderPositions.productionorderposid) as SubProductionOrderPosID", "tdProductionOrderPositions", "ParentID=" & lParentID, , "PosIndex", wfEnumDataSources.wfRecordsetSQL)
+                    rsData = oClientInfo.grsGetDBRecordset("*, (select top 1 productionorderposid from tdProductionOrderPositions as possub where possub.ParentID=tdProductionOrderPositions.productionorderposid) as SubProductionOrderPosID", "tdProductionOrderPositions", "ParentID=" & lParentID, , "PosIndex", wfEnumDataSources.wfDataSourceData)
                 End If
             Else
-                rsData = oClientInfo.grsGetDBRecordset("*, (select top 1 productionorderposid from tdProductionOrderPositions as possub where possub.ParentID=tdProductionOrderPositions.productionorderposid) as SubProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderPosID=" & lParentID & " ORDER BY PosIndex", , , wfEnumDataSources.wfRecordsetSQL)
+                rsData = oClientInfo.grsGetDBRecordset("*, (select top 1 productionorderposid from tdProductionOrderPositions as possub where possub.ParentID=tdProductionOrderPositions.productionorderposid) as SubProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderPosID=" & lParentID & " ORDER BY PosIndex", , , wfEnumDataSources.wfDataSourceData)
             End If
 
             Dim lReleasedStateID As Integer
@@ -307,9 +307,9 @@ EndOfFunction:
                     ' not set on them.
                     If rsData.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfCmpPostypeProduct Or rsData.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfCmpPostypeService Then
                         oOrderMember.Prop("ComponentPosUnit") = rsData.Fields("ComponentPosUnit").sValue
-                        oOrderMember.Prop("Name1") = gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=" & rsData.Fields("ReferenceKeyID").lValue, , wfEnumDataSources.wfRecordsetSQL)
-                        oOrderMember.Prop("Name2") = gsGetDBValue(oClientInfo, "Name2", "tdProducts", "ProductID=" & rsData.Fields("ReferenceKeyID").lValue, , wfEnumDataSources.wfRecordsetSQL)
-                        oOrderMember.Prop("EANNumber") = gsGetDBValue(oClientInfo, "EANNumber", "tdProducts", "ProductID=" & rsData.Fields("ReferenceKeyID").lValue, , wfEnumDataSources.wfRecordsetSQL)
+                        oOrderMember.Prop("Name1") = gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=" & rsData.Fields("ReferenceKeyID").lValue, , wfEnumDataSources.wfDataSourceData)
+                        oOrderMember.Prop("Name2") = gsGetDBValue(oClientInfo, "Name2", "tdProducts", "ProductID=" & rsData.Fields("ReferenceKeyID").lValue, , wfEnumDataSources.wfDataSourceData)
+                        oOrderMember.Prop("EANNumber") = gsGetDBValue(oClientInfo, "EANNumber", "tdProducts", "ProductID=" & rsData.Fields("ReferenceKeyID").lValue, , wfEnumDataSources.wfDataSourceData)
                         oOrderMember.Prop("LastPurchasePrice") = gcGetDBValue(oClientInfo, "LastPurchasePrice", "tdProductStockInfo", "ProductID=" & rsData.Fields("ReferenceKeyID").lValue & " AND DivisionNr=" & oClientInfo.oClientProperties.lDivisionNr, 0)
                         oOrderMember.Prop("StockProofQuantity") = ProductionTools.ProductionTools.gcGetProductStock(oClientInfo, _
                                                                                                     rsData.Fields("ReferenceKeyID").lValue, _

@@ -30,9 +30,9 @@ Partial Public Class Functions
                     Dim orsResourcePlanning As Sys.Data.Recordset
                     Dim orsHistoryPositions As Sys.Data.Recordset
                     'Parent der zu löschenden Position ermitteln und speichern
-                    lParentID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ParentID", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ProductionOrderPosID=" & lProductionOrderPosID, 0, wfEnumDataSources.wfDBColUpdateable)
+                    lParentID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ParentID", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ProductionOrderPosID=" & lProductionOrderPosID, 0, wfEnumDataSources.wfDataSourceData)
                     'alle untergeordneten Positionen zur eigenenen laufenden Ebene hinzufügen
-                    orsChildPos = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=" & lProductionOrderPosID, "", "PosIndex", wfEnumDataSources.wfDBColUpdateable)
+                    orsChildPos = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=" & lProductionOrderPosID, "", "PosIndex", wfEnumDataSources.wfDataSourceData)
                     ' Children are reparented before the position is deleted, so none is left
                     ' pointing at a removed row. They keep their old PosIndex, so the parent
                     ' level may hold duplicate indexes until the renumbering below.
@@ -43,7 +43,7 @@ Partial Public Class Functions
                         orsChildPos.MoveNext()
                     Loop
                     'Daten der zu löschenden Position ermitteln
-                    orsProductionOrderPos = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ProductionOrderPosID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDBColUpdateable)
+                    orsProductionOrderPos = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ProductionOrderPosID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDataSourceData)
                     'Eigene Folgeauftragspositionen ebenfalls löschen
                     If orsProductionOrderPos.Fields("ReferenceProductionOrderID").lValue <> Nothing Then gbDeleteProductionOrder(oClientInfo, orsProductionOrderPos.Fields("ReferenceProductionOrderID").lValue)
                     'AtDOPS-Tabelle säubern
@@ -61,7 +61,7 @@ Partial Public Class Functions
                     ' PosIndex order. Example: remaining 1, 2, 2, 4 become 1, 2, 3, 4.
                     lindex = 1
                     'Untergeordnete Positionen neu indizieren
-                    orsChildPos = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=" & lParentID, "", "PosIndex", wfEnumDataSources.wfDBColUpdateable)
+                    orsChildPos = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=" & lParentID, "", "PosIndex", wfEnumDataSources.wfDataSourceData)
                     Do While Not orsChildPos.EOF
                         Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdProductionOrderPositions", "PosIndex=" & lindex _
                                                         , "ProductionOrderPosID=" & orsChildPos.Fields("ProductionOrderPosID").lValue)
@@ -70,7 +70,7 @@ Partial Public Class Functions
                     Loop
                     orsChildPos.Close()
                     'Arbeitspläne löschen
-                    orsWorkPlanPositions = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkPlanPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDBColUpdateable)
+                    orsWorkPlanPositions = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkPlanPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDataSourceData)
                     ' Only the first row's WorkPlanID removes a work plan. The loop below
                     ' handles every row.
                     If Not orsWorkPlanPositions.EOF Then
@@ -85,9 +85,9 @@ Partial Public Class Functions
                         orsWorkPlanPositions.MoveNext()
                     Loop
                     'HistoryTables säubern
-                    orsHistoryPositions = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "HistoryID", "tdProductionOrderHistoryPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "HistoryID", "", wfEnumDataSources.wfDBColUpdateable)
+                    orsHistoryPositions = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "HistoryID", "tdProductionOrderHistoryPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "HistoryID", "", wfEnumDataSources.wfDataSourceData)
                     Do While Not orsHistoryPositions.EOF
-                        If Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdProductionOrderHistoryPositions", "ProductionOrderPosID<>" & lProductionOrderPosID & " AND HistoryID=" & orsHistoryPositions.Fields("HistoryID").lValue, "*", wfEnumDataSources.wfDBColUpdateable) = 0 Then
+                        If Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdProductionOrderHistoryPositions", "ProductionOrderPosID<>" & lProductionOrderPosID & " AND HistoryID=" & orsHistoryPositions.Fields("HistoryID").lValue, "*", wfEnumDataSources.wfDataSourceData) = 0 Then
                             Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderHistory", "HistoryID=" & orsHistoryPositions.Fields("HistoryID").lValue)
                         End If
                         orsHistoryPositions.MoveNext()
@@ -98,7 +98,7 @@ Partial Public Class Functions
                     Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderHistoryPositions", "ProductionOrderPosID=" & lProductionOrderPosID)
                     ' Costs and times are keyed by state ID, so they are removed per state
                     ' before the state rows themselves are deleted after this loop.
-                    orsResourcePlanning = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDBColUpdateable)
+                    orsResourcePlanning = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDataSourceData)
                     Do While Not orsResourcePlanning.EOF
                         Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderPositionStateCosts", "ProductionOrderPosStateID=" & orsResourcePlanning.Fields("ProductionOrderPositionStateID").lValue)
                         Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderPositionStateTimes", "ProductionOrderPosStateID=" & orsResourcePlanning.Fields("ProductionOrderPositionStateID").lValue)
@@ -190,7 +190,7 @@ Partial Public Class Functions
             End If
 
             'Arbeitspläne löschen
-            orsWorkPlanPositions = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkPlanPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDBColUpdateable)
+            orsWorkPlanPositions = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkPlanPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDataSourceData)
             ' Only the work plan named by the first work-plan position row is deleted, and
             ' rows pointing at another WorkPlanID keep their plan. The loop still removes
             ' every row with its times and resource planning.
@@ -206,12 +206,12 @@ Partial Public Class Functions
                 orsWorkPlanPositions.MoveNext()
             Loop
             'HistoryTables säubern
-            orsHistoryPositions = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "HistoryID", "tdProductionOrderHistoryPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "HistoryID", "", wfEnumDataSources.wfDBColUpdateable)
+            orsHistoryPositions = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "HistoryID", "tdProductionOrderHistoryPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "HistoryID", "", wfEnumDataSources.wfDataSourceData)
             ' A history entry is dropped only when no other position still links to it. The
             ' count excludes this position, so its own link rows, removed after the loop, do
             ' not keep the entry alive.
             Do While Not orsHistoryPositions.EOF
-                If Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdProductionOrderHistoryPositions", "ProductionOrderPosID<>" & lProductionOrderPosID & " AND HistoryID=" & orsHistoryPositions.Fields("HistoryID").lValue, "*", wfEnumDataSources.wfDBColUpdateable) = 0 Then
+                If Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdProductionOrderHistoryPositions", "ProductionOrderPosID<>" & lProductionOrderPosID & " AND HistoryID=" & orsHistoryPositions.Fields("HistoryID").lValue, "*", wfEnumDataSources.wfDataSourceData) = 0 Then
                     Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderHistory", "HistoryID=" & orsHistoryPositions.Fields("HistoryID").lValue)
                 End If
                 orsHistoryPositions.MoveNext()
@@ -242,7 +242,7 @@ Partial Public Class Functions
         Try
 
             'pos-record holen
-            orsProductionOrderPos = Sys.Data.DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdProductionOrderPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDBColUpdateable)
+            orsProductionOrderPos = Sys.Data.DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdProductionOrderPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDataSourceData)
             If Not orsProductionOrderPos.EOF Then
                 'positionsnummer holen
                 lIndex = orsProductionOrderPos.Fields("PosIndex").lValue
@@ -272,7 +272,7 @@ Partial Public Class Functions
                     End If
                 Else
                     'falls noch nicht ganz unten
-                    If lIndex < Sys.Data.DataMethods.glGetDBValue(oClientinfo, "MAX(PosIndex)", "tdProductionOrderPositions", "ProductionOrderID=" & orsProductionOrderPos.Fields("ProductionOrderID").lValue & " AND ParentID=" & orsProductionOrderPos.Fields("ParentID").lValue, 0, wfEnumDataSources.wfDBColUpdateable) Then
+                    If lIndex < Sys.Data.DataMethods.glGetDBValue(oClientinfo, "MAX(PosIndex)", "tdProductionOrderPositions", "ProductionOrderID=" & orsProductionOrderPos.Fields("ProductionOrderID").lValue & " AND ParentID=" & orsProductionOrderPos.Fields("ParentID").lValue, 0, wfEnumDataSources.wfDataSourceData) Then
                         ' Same order as moving up: the neighbour at lIndex + 1 is moved first,
                         ' then this row.
                         sSql = "UPDATE tdProductionOrderPositions SET PosIndex=" & lIndex & " WHERE ProductionOrderID=" & orsProductionOrderPos.Fields("ProductionOrderID").lValue & " AND ParentID=" & orsProductionOrderPos.Fields("ParentID").lValue & " AND PosIndex=" & lIndex + 1

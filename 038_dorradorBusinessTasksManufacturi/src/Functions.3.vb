@@ -51,7 +51,7 @@ Partial Public Class Functions
             If cQuantity > 0 Then
                 'Init Prodordstatescreation
                 Dim rs As Sys.Data.Recordset = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderStates",
-                                                                                                "ProductionOrderID=" & lProductionOrderID & " AND StateID=" & lProdStateID, "", "", wfEnumDataSources.wfDBOnly)
+                                                                                                "ProductionOrderID=" & lProductionOrderID & " AND StateID=" & lProdStateID, "", "", wfEnumDataSources.wfDataSourceData)
                 Do While Not rs.EOF
                     glDBUpdate(oClientInfo, "tdProductionOrderStates",
                                     "Quantity=" & Str(cQuantity), "ProductionOrderStateID=" & rs.Fields("ProductionOrderStateID").lValue)
@@ -73,7 +73,7 @@ Partial Public Class Functions
                     End If
                     lProdStateID = glGetProductionOrderNextStateID(oClientInfo, lSubOrderID, oMember.lProp("ProductionOrderPosID"), 0, False)
                     Dim rsP As Sys.Data.Recordset = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositionStates",
-                                                                                            "ProductionOrderPosID=" & oMember.lProp("ProductionOrderPosID") & " AND StateID=" & lProdStateID, "", "", wfEnumDataSources.wfDBOnly)
+                                                                                            "ProductionOrderPosID=" & oMember.lProp("ProductionOrderPosID") & " AND StateID=" & lProdStateID, "", "", wfEnumDataSources.wfDataSourceData)
                     Dim lCnt As Int32 = 1
                     Do While Not rsP.EOF
                         ' Only the first state row of a position is kept and given the new
@@ -161,7 +161,7 @@ Partial Public Class Functions
                                         oPurchaseOrder = New PurchaseOrder
                                         oPurchaseOrder.gbNew(oClientInfo)
                                         oPurchaseOrder.gbInitOrderType(oClientInfo, 2)
-                                        lSupplierID = glGetDBValue(oClientInfo, "MainSupplier", "tdProducts", "ProductID=" & oMember.lProp("ReferenceKeyID"), 0, wfEnumDataSources.wfDBOnly)
+                                        lSupplierID = glGetDBValue(oClientInfo, "MainSupplier", "tdProducts", "ProductID=" & oMember.lProp("ReferenceKeyID"), 0, wfEnumDataSources.wfDataSourceData)
                                         If lSupplierID <> 0 Then
                                             gbSetSupplier(oClientInfo, oPurchaseOrder, lSupplierID)
                                         Else
@@ -183,7 +183,7 @@ Partial Public Class Functions
                                     oPurchaseOrderPos.oMember.Prop("Quantity") = cQty
                                     ' Links the purchase position to a state row of the
                                     ' production position; if none is found, the value is 0.
-                                    oPurchaseOrderPos.oMember.Prop("ProductionOrderPosStateID") = glGetDBValue(oClientInfo, "ProductionOrderPositionStateID", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & oMember.lProp("ProductionOrderPosID"), 0, wfEnumDataSources.wfDBOnly)
+                                    oPurchaseOrderPos.oMember.Prop("ProductionOrderPosStateID") = glGetDBValue(oClientInfo, "ProductionOrderPositionStateID", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & oMember.lProp("ProductionOrderPosID"), 0, wfEnumDataSources.wfDataSourceData)
                                     ' -1 is the value of True in Visual Basic.
                                     oPurchaseOrderPos.oMember.Prop("ExternalProduction") = -1
                                     oPurchaseOrderPos.oMember.Prop("PosNumber") = 1
@@ -196,8 +196,8 @@ Partial Public Class Functions
                                     ' and costs recalculated.
                                     If oMember.bProp("AskExternal") Then
                                         If oMember.lProp("ReferenceProductionOrderID") = 0 Then
-                                            lComponentID = glGetDBValue(oClientInfo, "ComponentID", "tdComponents", "ProductID=" & oMember.lProp("ReferenceKeyID") & " AND VersionID=" & oMember.lProp("ReferenceKeyVersionID") & " AND VariantID=" & oMember.lProp("ReferenceKeyVariantID"), 0, wfEnumDataSources.wfDBOnly)
-                                            lNewSubProdOrdID = glCreateProductionOrder(oClientInfo, 0, lComponentID, oMember.cProp("CalcBaseQuantity"), glGetDBValue(oClientInfo, "ProductionOrderID", "tdProductionOrderPositions", "ProductionOrderPosID=" & oMember.lProp("ProductionOrderPosID"), 0, wfEnumDataSources.wfDBOnly), 0, False, 0, 0, 0, False)
+                                            lComponentID = glGetDBValue(oClientInfo, "ComponentID", "tdComponents", "ProductID=" & oMember.lProp("ReferenceKeyID") & " AND VersionID=" & oMember.lProp("ReferenceKeyVersionID") & " AND VariantID=" & oMember.lProp("ReferenceKeyVariantID"), 0, wfEnumDataSources.wfDataSourceData)
+                                            lNewSubProdOrdID = glCreateProductionOrder(oClientInfo, 0, lComponentID, oMember.cProp("CalcBaseQuantity"), glGetDBValue(oClientInfo, "ProductionOrderID", "tdProductionOrderPositions", "ProductionOrderPosID=" & oMember.lProp("ProductionOrderPosID"), 0, wfEnumDataSources.wfDataSourceData), 0, False, 0, 0, 0, False)
                                             glDBUpdate(oClientInfo, "tdProductionOrderPositions", "ReferenceProductionOrderID=" & lNewSubProdOrdID, "ProductionOrderPosID=" & oMember.lProp("ProductionOrderPosID"))
                                         Else
                                             If Not gbSetProductionOrderStateInitQuantity(oClientInfo, oMember.lProp("ReferenceProductionOrderID"), oMember.cProp("CalcBaseQuantity"), True) Then
@@ -221,8 +221,8 @@ Partial Public Class Functions
                                     ' The position text is the translated label, the work
                                     ' process name, two HTML line breaks and the description.
                                     ' Only work step positions get this text.
-                                    sText = Sys.Main.Dictionary.gsTranslate(oClientInfo, "Arbeitsgang:") & gsGetDBValue(oClientInfo, "Name1", "tdWorkProcesses", "WorkProcessID=" & oMember.lProp("ReferenceKeyID"), "", wfEnumDataSources.wfDBOnly)
-                                    sText &= "<br><br>" & gsGetDBValue(oClientInfo, "DescriptionText", "tdWorkProcesses", "WorkProcessID=" & oMember.lProp("ReferenceKeyID"), "", wfEnumDataSources.wfDBOnly)
+                                    sText = Sys.Main.Dictionary.gsTranslate(oClientInfo, "Arbeitsgang:") & gsGetDBValue(oClientInfo, "Name1", "tdWorkProcesses", "WorkProcessID=" & oMember.lProp("ReferenceKeyID"), "", wfEnumDataSources.wfDataSourceData)
+                                    sText &= "<br><br>" & gsGetDBValue(oClientInfo, "DescriptionText", "tdWorkProcesses", "WorkProcessID=" & oMember.lProp("ReferenceKeyID"), "", wfEnumDataSources.wfDataSourceData)
                                     bCreateNew = True
                                     oPurchaseOrder = New PurchaseOrder
                                     oPurchaseOrder.gbNew(oClientInfo)
@@ -242,7 +242,7 @@ Partial Public Class Functions
                                     ' to the work process.
                                     Dim lExtProdID As Int32 = oMember.lProp("ExtProductID")
                                     If lExtProdID = 0 Then
-                                        lExtProdID = glGetDBValue(oClientInfo, "ProductID", "tdWorkprocessExternalProduction", "WorkProcessID=" & oMember.lProp("ReferenceKeyID"), 0, wfEnumDataSources.wfDBOnly)
+                                        lExtProdID = glGetDBValue(oClientInfo, "ProductID", "tdWorkprocessExternalProduction", "WorkProcessID=" & oMember.lProp("ReferenceKeyID"), 0, wfEnumDataSources.wfDataSourceData)
                                     End If
                                     If lExtProdID <> 0 Then
                                     Else
@@ -259,7 +259,7 @@ Partial Public Class Functions
                                     Dim cQty As Decimal
                                     gbConvertToTargetUnit(oClientInfo, oMember.cProp("CalcBaseQuantity"), oPurchaseOrderPos.oMember.sProp("unit"), lExtProdID, cQty, oPurchaseOrderPos.oMember.sProp("baseunit"))
                                     oPurchaseOrderPos.oMember.Prop("Quantity") = cQty
-                                    oPurchaseOrderPos.oMember.Prop("ProductionOrderPosStateID") = glGetDBValue(oClientInfo, "ProductionOrderPositionStateID", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & oMember.lProp("ProductionOrderPosID"), 0, wfEnumDataSources.wfDBOnly)
+                                    oPurchaseOrderPos.oMember.Prop("ProductionOrderPosStateID") = glGetDBValue(oClientInfo, "ProductionOrderPositionStateID", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & oMember.lProp("ProductionOrderPosID"), 0, wfEnumDataSources.wfDataSourceData)
                                     oPurchaseOrderPos.oMember.Prop("ExternalProduction") = -1
                                     oPurchaseOrderPos.oMember.Prop("PosText") = sText
                                     oPurchaseOrderPos.oMember.Prop("PosNumber") = 1

@@ -167,7 +167,7 @@ Partial Public Class Functions
       If lComponentPosID <> 0 Then
         oRs = grsGetDBRecordset(oClientInfo, "*", _
                                   "tdComponentPos cp" & " INNER JOIN tdWorkprocessTimes wp ON cp.ReferenceKeyID=wp.WorkprocessID" & " INNER JOIN tdComponentTimeTypes ct ON wp.TimeTypeID=ct.ComponentTimeTypeID", _
-                                  "cp.ComponentPosID=" & CStr(lComponentPosID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceMain)
+                                  "cp.ComponentPosID=" & CStr(lComponentPosID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 
       End If
@@ -196,7 +196,7 @@ Partial Public Class Functions
       If lComponentPosID <> 0 Then
         oRs = grsGetDBRecordset(oClientInfo, "*", _
                                   "tdComponentPos cp" & " INNER JOIN tdWorkprocessResourceTimes wp ON cp.ReferenceKeyID=wp.WorkprocessID" & " INNER JOIN tdComponentTimeTypes ct ON wp.TimeTypeID=ct.ComponentTimeTypeID", _
-                                  "cp.ComponentPosID=" & CStr(lComponentPosID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceMain)
+                                  "cp.ComponentPosID=" & CStr(lComponentPosID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
       End If
       While Not oRs.EOF

@@ -361,7 +361,7 @@ Partial Public Class Functions
                     ' while the returned value is the sum from before it. A refusing handler only
                     ' adds an error, and the price is still stored.
                     If gbRaiseBeforeEventObject(oClientInfo, "ProductionOrder", "CalcProductionOrderPositionCosts", "", oDO, sMessage) = False Then
-                        oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfError, 0)
+                        oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
 
                     glDBUpdate(oClientInfo, "tdProductionOrderPositionStates", "CalcPrice=" & Str(oDO.cProp("CalcPrice", 0)), "ProductionOrderPositionStateID=" & lProductionOrderStateID)
@@ -379,7 +379,7 @@ Partial Public Class Functions
                     ' The header event also receives the calculation scheme of the proposal.
                     oDO.Prop("CalculationSchemeID") = rsProposal("CalculationSchemeID").lValue
                     If gbRaiseBeforeEventObject(oClientInfo, "ProductionOrder", "CalcProductionOrderCosts", "", oDO, sMessage) = False Then
-                        oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfError, 0)
+                        oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
 
                     ' lProductionOrderStateID is used as a header state ID here.

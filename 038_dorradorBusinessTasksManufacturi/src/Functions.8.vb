@@ -20,9 +20,9 @@ Partial Public Class Functions
             lProductionOrderPosNextStateID = glGetProductionOrderNextStateID(oClientInfo, lProductionOrderID, lProductionOrderPosID, 0, False)
 
             'Alle Kosten zum aktuellen Status ermitteln
-            cPositionStateQty = gcGetDBValue(oClientInfo, "Quantity", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lProductionOrderPosNextStateID, 0, wfEnumDataSources.wfDBQuery)
+            cPositionStateQty = gcGetDBValue(oClientInfo, "Quantity", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lProductionOrderPosNextStateID, 0, wfEnumDataSources.wfDataSourceData)
             ' This sums every cost of the position, whatever the state.
-            cCosts = gcGetDBValue(oClientInfo, "Sum(CostValue) as SumCostValue", "tdProductionOrderPositionCosts ", "ProductionOrderPosID=" & lProductionOrderPosID, 0, wfEnumDataSources.wfDBQuery)
+            cCosts = gcGetDBValue(oClientInfo, "Sum(CostValue) as SumCostValue", "tdProductionOrderPositionCosts ", "ProductionOrderPosID=" & lProductionOrderPosID, 0, wfEnumDataSources.wfDataSourceData)
 
             If cPositionStateQty <> 0 Then
                 ' The cost of the requested quantity is prorated over the next state's quantity,
@@ -32,7 +32,7 @@ Partial Public Class Functions
             End If
 
             'Jetzt noch die Kosen für den aktuellen Status und die Menge
-            rs = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositionCosts inner join tdCostTypes on tdProductionOrderPositionCosts.CostTypeID = tdCostTypes.CostTypeID", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDBQuery)
+            rs = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositionCosts inner join tdCostTypes on tdProductionOrderPositionCosts.CostTypeID = tdCostTypes.CostTypeID", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDataSourceData)
             While Not rs.EOF
                 sSql = "INSERT INTO tdProductionOrderPositionStateCosts(POPosStateCostID,ProductionOrderPosStateID, CostTypeID, CostValue, ResourceID, IsResourceCost) VALUES("
                 sSql = sSql & RecordID.glGetNextRecordID(oClientInfo, "tdProductionOrderPositionStateCosts") & "," & lProductionOrderPosStateID & "," & rs.Fields("CostTypeID").lValue & ","
@@ -72,11 +72,11 @@ Partial Public Class Functions
         Dim lParentPosStateID As Int32
         Dim bIsConfirm As Boolean
 
-        lProdOrderStateID = glGetDBValue(oClientInfo, "StateID", "tdProductionOrderPositionStates", "ProductionOrderPositionStateID=" & lProductionOrderStateID, 0, wfEnumDataSources.wfDBQuery)
-        bIsConfirm = gbGetDBValue(oClientInfo, "IsConfirm", "tdProductionStates", "StateID=" & lProdOrderStateID, False, wfEnumDataSources.wfDBQuery)
+        lProdOrderStateID = glGetDBValue(oClientInfo, "StateID", "tdProductionOrderPositionStates", "ProductionOrderPositionStateID=" & lProductionOrderStateID, 0, wfEnumDataSources.wfDataSourceData)
+        bIsConfirm = gbGetDBValue(oClientInfo, "IsConfirm", "tdProductionStates", "StateID=" & lProdOrderStateID, False, wfEnumDataSources.wfDataSourceData)
         If bIsConfirm Then lGetProductionOrderTimeStateID = lProductionOrderStateID : Exit Function
 
-        lParentPosStateID = glGetDBValue(oClientInfo, "ParentPosStateID", "tdProductionOrderPositionStates", "ProductionOrderPositionStateID=" & lProductionOrderStateID, 0, wfEnumDataSources.wfDBQuery)
+        lParentPosStateID = glGetDBValue(oClientInfo, "ParentPosStateID", "tdProductionOrderPositionStates", "ProductionOrderPositionStateID=" & lProductionOrderStateID, 0, wfEnumDataSources.wfDataSourceData)
         If lParentPosStateID <> 0 Then
             lGetProductionOrderTimeStateID = lGetProductionOrderTimeStateID(oClientInfo, lParentPosStateID)
         Else
@@ -103,8 +103,8 @@ Partial Public Class Functions
             ' A position ID of 0 means the whole order. No own costs are read, and the lookups
             ' below then match ParentID=0, so the top-level positions are dissolved.
             If lProductionOrderPosID Then
-                cCosts = gcGetDBValue(oClientInfo, "SUM(CalcPrice)", "tdProductionOrderPositionStates", "ProductionOrderID=" & lProductionOrderID & " AND ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lStateID, 0, wfEnumDataSources.wfDBQuery)
-                cCurrentQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "ProductionOrderID=" & lProductionOrderID & " AND ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lStateID, 0, wfEnumDataSources.wfDBQuery)
+                cCosts = gcGetDBValue(oClientInfo, "SUM(CalcPrice)", "tdProductionOrderPositionStates", "ProductionOrderID=" & lProductionOrderID & " AND ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lStateID, 0, wfEnumDataSources.wfDataSourceData)
+                cCurrentQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "ProductionOrderID=" & lProductionOrderID & " AND ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lStateID, 0, wfEnumDataSources.wfDataSourceData)
 
                 If cCurrentQuantity <> 0 Then
                     ' For example, CalcPrice 300 over quantity 60 for cQuantity 12 gives 60.
@@ -117,19 +117,19 @@ Partial Public Class Functions
             End If
 
 
-            lReferenceProductionOrderID = glGetDBValue(oClientInfo, "ReferenceProductionOrderID", "tdProductionOrderPositions", "ProductionOrderPosID=" & lProductionOrderPosID, 0, wfEnumDataSources.wfDBQuery)
+            lReferenceProductionOrderID = glGetDBValue(oClientInfo, "ReferenceProductionOrderID", "tdProductionOrderPositions", "ProductionOrderPosID=" & lProductionOrderPosID, 0, wfEnumDataSources.wfDataSourceData)
 
             ' A reserved order is costed as a whole. The quantity is scaled by
             ' ComponentBaseQuantity and the state is mapped to its header state. Its costs are
             ' added to the position's own costs.
             If lReferenceProductionOrderID Then
                 'Überprüfen ob der Status des Reservierten Fertigungsauftrags überhaupt hier zur Verfügung steht!
-                cCalcQuantity = cCalcQuantity + gcGetProductionOrderStateCosts(oClientInfo, lReferenceProductionOrderID, 0, (cQuantity * gcGetDBValue(oClientInfo, "ComponentBaseQuantity", "tdProductionOrderPositions", "ProductionOrderPosID=" & lProductionOrderPosID, 0, wfEnumDataSources.wfDBQuery)), glGetHeaderStateIDFromPosStateID(oClientInfo, lStateID), bDissolve)
+                cCalcQuantity = cCalcQuantity + gcGetProductionOrderStateCosts(oClientInfo, lReferenceProductionOrderID, 0, (cQuantity * gcGetDBValue(oClientInfo, "ComponentBaseQuantity", "tdProductionOrderPositions", "ProductionOrderPosID=" & lProductionOrderPosID, 0, wfEnumDataSources.wfDataSourceData)), glGetHeaderStateIDFromPosStateID(oClientInfo, lStateID), bDissolve)
             Else
                 'Auflösung der Kinder des Fertigungsauftrags
                 If bDissolve Then
                     Dim rs As Recordset
-                    rs = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDBQuery)
+                    rs = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDataSourceData)
                     While Not rs.EOF
 
                         'ok Status finden und im Child weitermachen

@@ -34,7 +34,7 @@ Partial Public Class Functions
             ' A finalized order is left unchanged and still returns "OK", so callers cannot
             ' tell a skip from a write.
             Dim bIsFinalized As Boolean = gbGetDBValue(oClientInfo, "IsFinalized", "tdProductionOrders", _
-                                                 "ProductionOrderID=" & lProductionOrderID, False, wfEnumDataSources.wfDSDefault)
+                                                 "ProductionOrderID=" & lProductionOrderID, False, wfEnumDataSources.wfDataSourceData)
             If bIsFinalized Then
                 Return sResult
             End If
@@ -101,7 +101,7 @@ Partial Public Class Functions
                     Else
                         If bResolveSubPO Then
                             'es sind nur die Mengen für die übergeordneten Status zu setzen
-                            Dim rsPos As Recordset = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", "ProductionOrderPosID=" & lOrderPosID, "", "", wfEnumDataSources.wfDSDefault)
+                            Dim rsPos As Recordset = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", "ProductionOrderPosID=" & lOrderPosID, "", "", wfEnumDataSources.wfDataSourceData)
                             Dim lSubProductionOrderID, lSubHeadStateID As Integer
                             Dim lSubPosID, lSubParentStateID As Integer
                             ' A ReferenceProductionOrderID of 0 means no subordinate order is
@@ -112,21 +112,21 @@ Partial Public Class Functions
                                 ' A header state marked NoQuantity cannot take a quantity, so
                                 ' the state returned by glGetProductionOrderNextStateID for
                                 ' the subordinate order is used instead.
-                                If gbGetDBValue(oClientInfo, "NoQuantity", "tdProductionStates", "StateID=" & lSubHeadStateID, False, wfEnumDataSources.wfDSDefault) Then
+                                If gbGetDBValue(oClientInfo, "NoQuantity", "tdProductionStates", "StateID=" & lSubHeadStateID, False, wfEnumDataSources.wfDataSourceData) Then
                                     lSubHeadStateID = glGetProductionOrderNextStateID(oClientInfo, lSubProductionOrderID, 0, lSubHeadStateID, True)
                                 End If
                                 Dim lSubPosStateID As Integer = 0
                                 Dim cSubPosQuantity As Decimal
                                 If lOrderPosID = 0 Then
-                                    lSubPosID = glGetDBValue(oClientInfo, "ProductionOrderPosID", "tdProductionOrderPositions", "ReferenceProductionOrderID=" & lSubProductionOrderID, 0, wfEnumDataSources.wfDSDefault)
-                                    lSubParentStateID = glGetDBValue(oClientInfo, "StateID", "tdProductionStates", "ParentStateID=" & lSubHeadStateID & " AND PosTYpeID=" & rsPos.Fields("ComponentPosTypeID").lValue, 0, wfEnumDataSources.wfDSDefault)
-                                    cSubPosQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "StateID=" & lSubParentStateID & " AND ProductionOrderPosID=" & lSubPosID, 0D, wfEnumDataSources.wfDSDefault)
+                                    lSubPosID = glGetDBValue(oClientInfo, "ProductionOrderPosID", "tdProductionOrderPositions", "ReferenceProductionOrderID=" & lSubProductionOrderID, 0, wfEnumDataSources.wfDataSourceData)
+                                    lSubParentStateID = glGetDBValue(oClientInfo, "StateID", "tdProductionStates", "ParentStateID=" & lSubHeadStateID & " AND PosTYpeID=" & rsPos.Fields("ComponentPosTypeID").lValue, 0, wfEnumDataSources.wfDataSourceData)
+                                    cSubPosQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "StateID=" & lSubParentStateID & " AND ProductionOrderPosID=" & lSubPosID, 0D, wfEnumDataSources.wfDataSourceData)
                                 Else
-                                    cSubPosQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "StateID=" & lStateID & " AND ProductionOrderPosID=" & lOrderPosID, 0D, wfEnumDataSources.wfDSDefault)
+                                    cSubPosQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "StateID=" & lStateID & " AND ProductionOrderPosID=" & lOrderPosID, 0D, wfEnumDataSources.wfDataSourceData)
                                 End If
 
                                 Dim cHQuantity As Decimal
-                                cHQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderStates", "StateID=" & lSubHeadStateID & " AND ProductionOrderID=" & lSubProductionOrderID, 0D, wfEnumDataSources.wfDSDefault)
+                                cHQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderStates", "StateID=" & lSubHeadStateID & " AND ProductionOrderID=" & lSubProductionOrderID, 0D, wfEnumDataSources.wfDataSourceData)
                                 ' Only the part not yet in the subordinate order is passed on.
                                 ' For example, booking 4 with 6 already on the position and 8
                                 ' already in the order header gives 4 + 6 - 8 = 2.
@@ -153,12 +153,12 @@ Partial Public Class Functions
                     If lOrderPosID = 0 Then
                         lSubHeadStateID = glGetDBValue(oClientInfo, "StateID", "tdProductionStates", _
                                                                "ParentStateID=" & lStateID & " AND PosTypeID=" & _
-                                                               rsPosList.Fields("ComponentPosTypeID").lValue, 0, wfEnumDataSources.wfDSDefault)
+                                                               rsPosList.Fields("ComponentPosTypeID").lValue, 0, wfEnumDataSources.wfDataSourceData)
                     Else
-                        Dim lLevelIndex As Integer = glGetDBValue(oClientInfo, "StateIndex", "tdProductionStates", "IsPosState=-1 AND StateID=" & lStateID, 0, wfEnumDataSources.wfDSDefault)
+                        Dim lLevelIndex As Integer = glGetDBValue(oClientInfo, "StateIndex", "tdProductionStates", "IsPosState=-1 AND StateID=" & lStateID, 0, wfEnumDataSources.wfDataSourceData)
                         lSubHeadStateID = glGetDBValue(oClientInfo, "StateID", "tdProductionStates", _
                                                                "IsPosState=-1  AND StateIndex=" & lLevelIndex & " AND PosTypeID=" & _
-                                                               rsPosList.Fields("ComponentPosTypeID").lValue, 0, wfEnumDataSources.wfDSDefault)
+                                                               rsPosList.Fields("ComponentPosTypeID").lValue, 0, wfEnumDataSources.wfDataSourceData)
                     End If
                     If lSubHeadStateID = 0 And _
                         rsPosList.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfCPTIndividualEncapsulation Then lSubHeadStateID = lStateID
@@ -175,15 +175,15 @@ Partial Public Class Functions
                             Dim cSubPosQuantity As Decimal
                             Dim lSubParentStateID As Integer
                             If lOrderPosID = 0 Then
-                                lSubPosID = glGetDBValue(oClientInfo, "ProductionOrderPosID", "tdProductionOrderPositions", "ReferenceProductionOrderID=" & lSubProductionOrderID, 0, wfEnumDataSources.wfDSDefault)
-                                lSubParentStateID = glGetDBValue(oClientInfo, "StateID", "tdProductionStates", "ParentStateID=" & lSubHeadStateID2 & " AND PosTYpeID=" & rsPosList.Fields("ComponentPosTypeID").lValue, 0, wfEnumDataSources.wfDSDefault)
-                                cSubPosQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "StateID=" & lSubParentStateID & " AND ProductionOrderPosID=" & lSubPosID, 0D, wfEnumDataSources.wfDSDefault)
+                                lSubPosID = glGetDBValue(oClientInfo, "ProductionOrderPosID", "tdProductionOrderPositions", "ReferenceProductionOrderID=" & lSubProductionOrderID, 0, wfEnumDataSources.wfDataSourceData)
+                                lSubParentStateID = glGetDBValue(oClientInfo, "StateID", "tdProductionStates", "ParentStateID=" & lSubHeadStateID2 & " AND PosTYpeID=" & rsPosList.Fields("ComponentPosTypeID").lValue, 0, wfEnumDataSources.wfDataSourceData)
+                                cSubPosQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "StateID=" & lSubParentStateID & " AND ProductionOrderPosID=" & lSubPosID, 0D, wfEnumDataSources.wfDataSourceData)
                             Else
-                                cSubPosQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "StateID=" & lStateID & " AND ProductionOrderPosID=" & lOrderPosID, 0D, wfEnumDataSources.wfDSDefault)
+                                cSubPosQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "StateID=" & lStateID & " AND ProductionOrderPosID=" & lOrderPosID, 0D, wfEnumDataSources.wfDataSourceData)
                             End If
 
                             Dim cHQuantity As Decimal
-                            cHQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderStates", "StateID=" & lSubHeadStateID2 & " AND ProductionOrderID=" & lSubProductionOrderID, 0D, wfEnumDataSources.wfDSDefault)
+                            cHQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderStates", "StateID=" & lSubHeadStateID2 & " AND ProductionOrderID=" & lSubProductionOrderID, 0D, wfEnumDataSources.wfDataSourceData)
                             ' This reassigns cQuantity itself. The adjusted value is what the
                             ' call below, the following sibling positions and this position's
                             ' own state action receive.
@@ -325,11 +325,11 @@ Partial Public Class Functions
             If lProductionOrderID = 0 Then
                 If lVariantID <> 0 Then
                     lComponentID = glGetDBValue(oClientInfo, "ComponentID", "tdComponents", "ProductID=" & _
-                                                lProductID & " AND VariantID=" & lVariantID & " AND Status=1", 0, wfEnumDataSources.wfDSDefault)
+                                                lProductID & " AND VariantID=" & lVariantID & " AND Status=1", 0, wfEnumDataSources.wfDataSourceData)
                 Else
                     ' With no variant, the variant filter is left out.
                     lComponentID = glGetDBValue(oClientInfo, "ComponentID", "tdComponents", "ProductID=" & _
-                                                lProductID & " AND Status=1", 0, wfEnumDataSources.wfDSDefault)
+                                                lProductID & " AND Status=1", 0, wfEnumDataSources.wfDataSourceData)
                 End If
                 ' With no active component, no table is built and the result is an empty
                 ' string.
@@ -345,7 +345,7 @@ Partial Public Class Functions
                         If sLanguage <> sReportLanguage Then
                             If itm.sProp("Name1", "") <> "" Then
                                 lProductIDText = itm.lProp("ReferenceKeyID", 0)
-                                Dim name1 As String = gsGetDBValue(oClientInfo, "Name1", "tdProductDesc", "ProductID=" & lProductIDText & " AND Language=" & DataTools.gsStr2Sql(sLanguage), "", wfEnumDataSources.wfDSDefault)
+                                Dim name1 As String = gsGetDBValue(oClientInfo, "Name1", "tdProductDesc", "ProductID=" & lProductIDText & " AND Language=" & DataTools.gsStr2Sql(sLanguage), "", wfEnumDataSources.wfDataSourceData)
                                 If name1 <> "" Then
                                     sText = name1
                                 End If
@@ -459,7 +459,7 @@ Partial Public Class Functions
                   "tdProductionOrderPositionTimes popt" & _
                     " INNER JOIN tdComponentTimeTypes ct ON popt.TimeTypeID = ct.ComponentTimeTypeID" & _
                     " INNER JOIN tdProductionOrderPositions pop ON popt.ProductionOrderPosID = pop.ProductionOrderPosID", _
-                           "OrderPosTimeID=" & lOrderPosTimeID, "", "", wfEnumDataSources.wfDSDefault)
+                           "OrderPosTimeID=" & lOrderPosTimeID, "", "", wfEnumDataSources.wfDataSourceData)
         ' An unknown position time ID returns 0 and is logged.
         If Not rsTime.EOF Then
             If rsTime.Fields("IsFixedAll").bValue Then

@@ -79,12 +79,12 @@ Partial Public Class Functions
 				oProductionOrder = New ProductionOrder()
 				oProductionOrder.oMember.Prop("ComponentID") = lComponentID
 				oProductionOrder.oMember.Prop("MainProductionOrderID") = lMainProductionOrderID
-				oProductionOrder.oMember.Prop("ComponentUnit") = gsGetDBValue(oClientInfo, "ComponentUnit", "tdComponents", "ComponentID=" & oProductionOrder.oMember.lProp("ComponentID", 0), "", wfEnumDataSources.wfDataSourceDefault)
+				oProductionOrder.oMember.Prop("ComponentUnit") = gsGetDBValue(oClientInfo, "ComponentUnit", "tdComponents", "ComponentID=" & oProductionOrder.oMember.lProp("ComponentID", 0), "", wfEnumDataSources.wfDataSourceData)
 				oProductionOrder.oMember.Prop("ProductionProposalID") = lProductionProposalID
 				oProductionOrder.oMember.Prop("SalesOrderPosID") = lSalesOrderPosID
 				oProductionOrder.oMember.Prop("IsDateSimulation") = bIsDateSimulation
 
-				Dim rsComponent As Recordset = grsGetDBRecordset(oClientInfo, "*", "tdComponents", "ComponentID=" & lComponentID, "", "", wfEnumDataSources.wfDataSourceDefault)
+				Dim rsComponent As Recordset = grsGetDBRecordset(oClientInfo, "*", "tdComponents", "ComponentID=" & lComponentID, "", "", wfEnumDataSources.wfDataSourceData)
 				If Not rsComponent.EOF Then
 					oProductionOrder.oMember.Prop("ScrapPercentage") = rsComponent.Fields("ScrapPercentage").cValue
 					oProductionOrder.oMember.Prop("ScrapProductID") = rsComponent.Fields("ScrapProductID").lValue
@@ -99,7 +99,7 @@ Partial Public Class Functions
 				' order state, the positions and the event.
 				If rsProposal.Fields("CalcScrapQuantity").bValue Then
 					' Extra-Ausschuß
-					cScrapPercentage = gcGetDBValue(oClientInfo, "ScrapPercentage", "tdComponents", "ComponentID=" & lComponentID, 0D, wfEnumDataSources.wfDataSourceDefault)
+					cScrapPercentage = gcGetDBValue(oClientInfo, "ScrapPercentage", "tdComponents", "ComponentID=" & lComponentID, 0D, wfEnumDataSources.wfDataSourceData)
 					cScrapQuantity = (cQuantity * cScrapPercentage) / 100
 					If rsProposal.Fields("AddScrapQuantity").bValue Then
 						cQuantity += cScrapQuantity
@@ -108,7 +108,7 @@ Partial Public Class Functions
 
 				' the variant needs to be stored at the production order level in order to do proper sorting
 				If lVariantID = 0 Then
-					oProductionOrder.oMember.Prop("VariantID") = glGetDBValue(oClientInfo, "VariantID", "tdProductionProposals", "ProposalID=" & lProductionProposalID, 0, wfEnumDataSources.wfDataSourceDefault)
+					oProductionOrder.oMember.Prop("VariantID") = glGetDBValue(oClientInfo, "VariantID", "tdProductionProposals", "ProposalID=" & lProductionProposalID, 0, wfEnumDataSources.wfDataSourceData)
 				Else
 					oProductionOrder.oMember.Prop("VariantID") = lVariantID
 				End If
@@ -134,7 +134,7 @@ Partial Public Class Functions
 					End If
 					' The order-state row written above becomes the state the positions hang
 					' under; with bSetNoStates no such row is written here.
-					Dim lProductionOrderPosStateID As Integer = glGetDBValue(oClientInfo, "ProductionOrderStateID", "tdProductionOrderStates", "ProductionOrderID=" & lProductionOrderID, 0, wfEnumDataSources.wfDataSourceDefault)
+					Dim lProductionOrderPosStateID As Integer = glGetDBValue(oClientInfo, "ProductionOrderStateID", "tdProductionOrderStates", "ProductionOrderID=" & lProductionOrderID, 0, wfEnumDataSources.wfDataSourceData)
 					' When continuing at a parent position, the positions are built from
 					' lContinueComponentID instead of the order's own component.
 					If lContinueAtParentPosID <> 0 Then
@@ -150,9 +150,9 @@ Partial Public Class Functions
 				oProductionOrder.oMember.Prop("ComponentID") = lComponentID
 				oProductionOrder.oMember.Prop("MainProductionOrderID") = lMainProductionOrderID
 				oProductionOrder.oMember.Prop("IsDateSimulation") = bIsDateSimulation
-				oProductionOrder.oMember.Prop("ComponentUnit") = gsGetDBValue(oClientInfo, "ComponentUnit", "tdComponents", "ComponentID=" & oProductionOrder.oMember.lProp("ComponentID", 0), "", wfEnumDataSources.wfDataSourceDefault)
+				oProductionOrder.oMember.Prop("ComponentUnit") = gsGetDBValue(oClientInfo, "ComponentUnit", "tdComponents", "ComponentID=" & oProductionOrder.oMember.lProp("ComponentID", 0), "", wfEnumDataSources.wfDataSourceData)
 
-				Dim rsComponent As Recordset = grsGetDBRecordset(oClientInfo, "*", "tdComponents", "ComponentID=" & lComponentID, "", "", wfEnumDataSources.wfDataSourceDefault)
+				Dim rsComponent As Recordset = grsGetDBRecordset(oClientInfo, "*", "tdComponents", "ComponentID=" & lComponentID, "", "", wfEnumDataSources.wfDataSourceData)
 				If Not rsComponent.EOF Then
 					oProductionOrder.oMember.Prop("ScrapPercentage") = rsComponent.Fields("ScrapPercentage").cValue
 					oProductionOrder.oMember.Prop("ScrapProductID") = rsComponent.Fields("ScrapProductID").lValue
@@ -166,7 +166,7 @@ Partial Public Class Functions
 
 				If rsProposal.Fields("CalcScrapQuantity").bValue Then
 					' Extra-Ausschuß
-					cScrapPercentage = gcGetDBValue(oClientInfo, "ScrapPercentage", "tdComponents", "ComponentID=" & lComponentID, 0D, wfEnumDataSources.wfDataSourceDefault)
+					cScrapPercentage = gcGetDBValue(oClientInfo, "ScrapPercentage", "tdComponents", "ComponentID=" & lComponentID, 0D, wfEnumDataSources.wfDataSourceData)
 					cScrapQuantity = (cQuantity * cScrapPercentage) / 100
 					If rsProposal.Fields("AddScrapQuantity").bValue Then
 						cQuantity += cScrapQuantity
@@ -176,7 +176,7 @@ Partial Public Class Functions
 				If lVariantID = 0 Then
 					' Without a proposal, the default variant comes from the component instead
 					' of the proposal.
-					oProductionOrder.oMember.Prop("VariantID") = glGetDBValue(oClientInfo, "VariantID", "tdComponents", "ComponentID=" & lComponentID, 0, wfEnumDataSources.wfDataSourceDefault)
+					oProductionOrder.oMember.Prop("VariantID") = glGetDBValue(oClientInfo, "VariantID", "tdComponents", "ComponentID=" & lComponentID, 0, wfEnumDataSources.wfDataSourceData)
 				Else
 					oProductionOrder.oMember.Prop("VariantID") = lVariantID
 				End If
@@ -193,7 +193,7 @@ Partial Public Class Functions
 						glDBUpdate(oClientInfo, "tdProductionOrders", "StateSet=-1", "ProductionOrderID=" & lProductionOrderID)
 						gsSetProductionOrderState(oClientInfo, lProductionOrderID, lProductionStateID, cQuantity, 0D, False, False, True, 0D, lHistoryID, 0, 0, 0, Date.MinValue, True, 0, 0)
 					End If
-					Dim lProductionOrderPosStateID As Integer = glGetDBValue(oClientInfo, "ProductionOrderStateID", "tdProductionOrderStates", "ProductionOrderID=" & lProductionOrderID, 0, wfEnumDataSources.wfDataSourceDefault)
+					Dim lProductionOrderPosStateID As Integer = glGetDBValue(oClientInfo, "ProductionOrderStateID", "tdProductionOrderStates", "ProductionOrderID=" & lProductionOrderID, 0, wfEnumDataSources.wfDataSourceData)
 					If lContinueAtParentPosID <> 0 Then
 						gbCreateProductionPos(oClientInfo, lContinueComponentID, lProductionOrderID, 0, cQuantity, 0, 0, 0, bSetNoStates, lContinueAtParentPosID, lProductionOrderPosStateID, bIsDateSimulation)
 					Else
@@ -210,7 +210,7 @@ Partial Public Class Functions
 			' A failed event handler only adds an error to oClientInfo.oErrors; the order
 			' stays saved and its ID is still returned.
 			If Not gbRaiseAfterEventObject(oClientInfo, "ProductionOrder", "CreateProductionOrder", "", oProductionOrderVars, sError) Then
-				oClientInfo.oErrors.bAdd(0, sError, "", wfEnumErrorTypes.wfError, 0)
+				oClientInfo.oErrors.bAdd(0, sError, "", wfEnumErrorTypes.wfErrorTypeError, 0)
 			End If
 
 			lRetVal = lProductionOrderID
@@ -234,11 +234,11 @@ Partial Public Class Functions
 		Try
 
 			' The first order start state by StateIndex is used, or 0 if none exists.
-			Dim lProductionStateID As Integer = glGetDBValue(oClientInfo, "StateID", "tdProductionStates", "IsOrderState=-1 AND IsStart=-1 ORDER BY StateIndex", 0, wfEnumDataSources.wfDataSourceDefault)
+			Dim lProductionStateID As Integer = glGetDBValue(oClientInfo, "StateID", "tdProductionStates", "IsOrderState=-1 AND IsStart=-1 ORDER BY StateIndex", 0, wfEnumDataSources.wfDataSourceData)
 
 			' Both branches set the same start state; only an order whose StateSet is still 0
 			' is also marked as having its state set.
-			If glGetDBValue(oClientInfo, "StateSet", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID, 0, wfEnumDataSources.wfDataSourceDefault) = 0 Then
+			If glGetDBValue(oClientInfo, "StateSet", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID, 0, wfEnumDataSources.wfDataSourceData) = 0 Then
 				gsSetProductionOrderState(oClientInfo, lProductionOrderID, lProductionStateID, cQuantity, 0D, False, False, True, 0D, 0, 0, 0, 0, Date.MinValue, True, 0, 0)
 				glDBUpdate(oClientInfo, "tdProductionOrders", "StateSet=-1", "ProductionOrderID=" & lProductionOrderID)
 			Else
@@ -287,7 +287,7 @@ Partial Public Class Functions
 				' 10 and 5 give 15; with ComponentBaseQuantity 2 the position gets 30.
 				lContinueComponentID = rs.Fields("ProductionOrderID").lValue
 				lContinueAtStateID = glGetProductionStateID(oClientInfo, True, wfEnumComponentPosTypes.wfMain, wfEnumProductionStateTypes.wfStart)
-				cQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity) as Quantity", "tdProductionOrderStates", "ProductionOrderID=" & lContinueComponentID & " AND StateID=" & lContinueAtStateID, 0D, wfEnumDataSources.wfDataSourceDefault)
+				cQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity) as Quantity", "tdProductionOrderStates", "ProductionOrderID=" & lContinueComponentID & " AND StateID=" & lContinueAtStateID, 0D, wfEnumDataSources.wfDataSourceData)
 				' Die gewünschte Mengeneinheit muss so umgerechnet werden, dass die Quantity in der Basismengeneinheit ist
 				cQuantity = cQuantity * rs.Fields("ComponentBaseQuantity").cValue
 				lProductionOrderPosStateID = glGetProductionStateID(oClientInfo, False, rs.Fields("ComponentPosTypeID").lValue, wfEnumProductionStateTypes.wfStart)
@@ -296,10 +296,10 @@ Partial Public Class Functions
 				glSetProductionOrderPosState(oClientInfo, lProductionOrderID, rs.Fields("ProductionOrderPosID").lValue, lProductionOrderPosStateID, cQuantity, 0D, 0, 0, lParentStateID)
 			Else
 				' Zustand ohne Zählung des Start-Fortschrittes
-				lContinueAtStateID = glGetProductionStateID(oClientInfo, False, glGetDBValue(oClientInfo, "ComponentPosTypeID", "tdProductionOrderPositions", "ProductionOrderPosID=" & lContinueAtParentPosID, 0, wfEnumDataSources.wfDataSourceDefault), wfEnumProductionStateTypes.wfStart)
+				lContinueAtStateID = glGetProductionStateID(oClientInfo, False, glGetDBValue(oClientInfo, "ComponentPosTypeID", "tdProductionOrderPositions", "ProductionOrderPosID=" & lContinueAtParentPosID, 0, wfEnumDataSources.wfDataSourceData), wfEnumProductionStateTypes.wfStart)
 				' A position with a parent takes the summed start quantity of that parent
 				' position, scaled by its own ComponentBaseQuantity.
-				cQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity) as Quantity", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lContinueAtParentPosID & " AND StateID=" & lContinueAtStateID, 0D, wfEnumDataSources.wfDataSourceDefault)
+				cQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity) as Quantity", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lContinueAtParentPosID & " AND StateID=" & lContinueAtStateID, 0D, wfEnumDataSources.wfDataSourceData)
 				' Die gewünschte Mengeneinheit muss so umgerechnet werden, dass die Quantity in der Basismengeneinheit ist
 				cQuantity = cQuantity * rs.Fields("ComponentBaseQuantity").cValue
 				lProductionOrderPosStateID = glGetProductionStateID(oClientInfo, False, rs.Fields("ComponentPosTypeID").lValue, wfEnumProductionStateTypes.wfStart)

@@ -49,7 +49,7 @@ Public Class FunctionsCosts
             Return False
         End If
 
-        rsProductionOrderPositions = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=0", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsProductionOrderPositions = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=0", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         ' Only top-level positions (ParentID 0) are read here; their children are reached by
         ' recursion. The first failing position stops the run, and records written before it are
@@ -68,14 +68,14 @@ Public Class FunctionsCosts
         Dim rsProductionOrderPositions As Recordset
         Dim rsSubPositions As Recordset
 
-        rsProductionOrderPositions = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsProductionOrderPositions = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         ' first Do this for the main Position
         If rsProductionOrderPositions.EOF Then Return True
         If Not gbSetPlanCostInfo(oclientinfo, rsProductionOrderPositions, cQuantityParent, bDissolve) Then
             Return False
         End If
         If bWithSubPos Then
-            rsSubPositions = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=" & lProductionOrderPosID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+            rsSubPositions = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=" & lProductionOrderPosID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             Do While Not rsSubPositions.EOF
                 ' Children are costed with the parent quantity times this position's base
                 ' quantity. Example: order quantity 10 and base quantity 2 give the children 20.
@@ -134,7 +134,7 @@ Public Class FunctionsCosts
         Else
             lWfEnumCostRecordType = wfEnumCostRecordType.wfProduct
         End If
-        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductCostTypes inner join tdCostTypes on tdProductCostTypes.CostTypeID = tdCostTypes.CostTypeID", "ProductID=" & lProductID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductCostTypes inner join tdCostTypes on tdProductCostTypes.CostTypeID = tdCostTypes.CostTypeID", "ProductID=" & lProductID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         ' Quantity rule per cost type: fixed for all gives 1, fixed per process gives the parent
         ' quantity, cost per unit gives base quantity times parent quantity. If several flags are
@@ -149,7 +149,7 @@ Public Class FunctionsCosts
         ' Picks only the default calculation cost types the product has no own entry for (left
         ' join with ProductID null), so a product's own cost type replaces the default instead of
         ' adding to it.
-        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "ValuationID,tdCostTypes.*,UseProductionPos", "tdCalculationCostTypeDefaults  LEFT JOIN tdProductCostTypes  ON tdProductCostTypes.CostTypeID = tdCalculationCostTypeDefaults.CostTypeID  and ProductID=" & lProductID & " INNER JOIN tdCostTypes ON tdCostTypes.CostTypeID = tdCalculationCostTypeDefaults.CostTypeID ", "ProductID is null", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "ValuationID,tdCostTypes.*,UseProductionPos", "tdCalculationCostTypeDefaults  LEFT JOIN tdProductCostTypes  ON tdProductCostTypes.CostTypeID = tdCalculationCostTypeDefaults.CostTypeID  and ProductID=" & lProductID & " INNER JOIN tdCostTypes ON tdCostTypes.CostTypeID = tdCalculationCostTypeDefaults.CostTypeID ", "ProductID is null", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rsCostTypes.EOF
             Dim cCostTypeValue As Decimal
             ' The default's value comes from the valuation price or main-supplier price, not from
@@ -168,7 +168,7 @@ Public Class FunctionsCosts
         Dim cQuantityCost As Decimal, cTimeFactorCost As Decimal, cTimeCost As Decimal
 
         ' Process Costs
-        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkProcessCosts inner join tdCostTypes on tdWorkProcessCosts.CostTypeID = tdCostTypes.CostTypeID", "WorkProcessID=" & lWorkProcessID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkProcessCosts inner join tdCostTypes on tdWorkProcessCosts.CostTypeID = tdCostTypes.CostTypeID", "WorkProcessID=" & lWorkProcessID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rsCostTypes.EOF
             ' Reset for each row so that a cost type without any flag gets quantity 0 instead of
             ' the previous row's value.
@@ -181,7 +181,7 @@ Public Class FunctionsCosts
         Loop
 
         ' Resource Costs
-        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkProcessResourceCosts inner join tdCostTypes on tdWorkProcessResourceCosts.CostTypeID = tdCostTypes.CostTypeID", "WorkProcessID=" & lWorkProcessID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkProcessResourceCosts inner join tdCostTypes on tdWorkProcessResourceCosts.CostTypeID = tdCostTypes.CostTypeID", "WorkProcessID=" & lWorkProcessID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rsCostTypes.EOF
             cQuantityCost = 0
             If rsCostTypes("IsFixedAll").bValue Then cQuantityCost = 1
@@ -192,7 +192,7 @@ Public Class FunctionsCosts
         Loop
 
         ' Process Times
-        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkProcessTimes inner join tdCostTypes on tdWorkProcessTimes.CostTypeID = tdCostTypes.CostTypeID", "WorkProcessID=" & lWorkProcessID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkProcessTimes inner join tdCostTypes on tdWorkProcessTimes.CostTypeID = tdCostTypes.CostTypeID", "WorkProcessID=" & lWorkProcessID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rsCostTypes.EOF
             ' A time type whose flags differ from its cost type's flags aborts the whole plan
             ' calculation; the reason is already logged and added to oErrors.
@@ -220,7 +220,7 @@ Public Class FunctionsCosts
         Loop
 
         ' Resource Times
-        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkProcessResourceTimes inner join tdCostTypes on tdWorkProcessResourceTimes.CostTypeID = tdCostTypes.CostTypeID", "WorkProcessID=" & lWorkProcessID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkProcessResourceTimes inner join tdCostTypes on tdWorkProcessResourceTimes.CostTypeID = tdCostTypes.CostTypeID", "WorkProcessID=" & lWorkProcessID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rsCostTypes.EOF
             If Not mbCheckTimeCostTypes(oClientInfo, rsCostTypes("TimeTypeID").lValue, rsCostTypes("CostTypeID").lValue) Then
                 Return False
@@ -255,7 +255,7 @@ Public Class FunctionsCosts
 
         ' Unlike the plan run, nothing is deleted for the whole order; deletion happens per
         ' position, so plan records survive.
-        rsProductionOrderPositions = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=0", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsProductionOrderPositions = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=0", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         Do While Not rsProductionOrderPositions.EOF
             lProductionOrderPosID = rsProductionOrderPositions("ProductionOrderPosID").lValue
@@ -264,11 +264,11 @@ Public Class FunctionsCosts
             lStateID = DataMethods.glGetDBValue(oclientinfo, "StateID", "tdProductionStates", "IsPosState=-1 " & _
                                                 " and IsCostState=-1 " & _
                                                 " AND PosTypeID=" & rsProductionOrderPositions.Fields("ComponentPosTypeID").lValue, 0, _
-                                                Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                                                Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             lTimeStateID = DataMethods.glGetDBValue(oclientinfo, "StateID", "tdProductionStates", "IsPosState=-1 " & _
                                                 " and IsConfirm=-1 " & _
                                                 " AND PosTypeID=" & rsProductionOrderPositions.Fields("ComponentPosTypeID").lValue, 0, _
-                                                Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                                                Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             If Not gbSetStateCostOrderPos(oclientinfo, lProductionOrderID, lProductionOrderPosID, True, lStateID, lTimeStateID, bDissolve) Then
                 Return False
             End If
@@ -286,13 +286,13 @@ Public Class FunctionsCosts
         ' Autostate entry for a single position: the states are looked up from its position type,
         ' and referenced orders are never dissolved.
         lPosTypeID = DataMethods.glGetDBValue(oclientinfo, "ComponentPosTypeID", "tdProductionOrderPositions", "ProductionOrderPosID=" & lProductionOrderPosID, 0, _
-                                            Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                                            Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         lStateID = DataMethods.glGetDBValue(oclientinfo, "StateID", "tdProductionStates", "IsPosState=-1 " & _
                                             " and IsCostState=-1 " & _
                                             " AND PosTypeID=" & lPosTypeID, 0, _
-                                            Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                                            Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         lTimeStateID = DataMethods.glGetDBValue(oclientinfo, "StateID", "tdProductionStates", "IsPosState=-1  and IsConfirm=-1  AND PosTypeID=" & lPosTypeID, 0, _
-                                            Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                                            Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         gbSetStateCostOrderPos = gbSetStateCostOrderPos(oclientinfo, lProductionOrderID, lProductionOrderPosID, bWithSubPos, lStateID, lTimeStateID, False)
 
@@ -306,13 +306,13 @@ Public Class FunctionsCosts
         ' records in its recursive call.
         If Not gbDeleteStateCostInformationPos(oclientinfo, lProductionOrderPosID) Then Return False
 
-        rsProductionOrderPositions = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsProductionOrderPositions = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         ' first Do this for the main Position
         If rsProductionOrderPositions.EOF Then Return True
         If Not gbSetStateCostInfo(oclientinfo, rsProductionOrderPositions, lStateID, lTimeStateID, bDissolve) Then Return False
 
         If bWithSubPos Then
-            rsSubPositions = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=" & lProductionOrderPosID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+            rsSubPositions = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ParentID=" & lProductionOrderPosID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             Do While Not rsSubPositions.EOF
                 ' Each sub-position gets the cost state of its own position type. The time state
@@ -320,7 +320,7 @@ Public Class FunctionsCosts
                 lStateID = DataMethods.glGetDBValue(oclientinfo, "StateID", "tdProductionStates", "IsPosState=-1 " & _
                                                   " and IsCostState=-1 " & _
                                                   " AND PosTypeID=" & rsSubPositions.Fields("ComponentPosTypeID").lValue, 0, _
-                                                  Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                                                  Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                 If Not gbSetStateCostOrderPos(oclientinfo, lProductionOrderID, rsSubPositions("ProductionOrderPosID").lValue, bWithSubPos, lStateID, lTimeStateID, bDissolve) Then
                     Return False
                 End If
@@ -349,7 +349,7 @@ Public Class FunctionsCosts
             lReferenceProductionOrderID = rs("ReferenceProductionOrderID").lValue
             Select Case wfEnumComponentType
                 Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentProduct
-                    rsState = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lStateID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                    rsState = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lStateID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                     Do While Not rsState.EOF
                         cQuantity = rsState("Quantity").cValue
                         ' Unit cost is the state's calculated price per state quantity. Example:
@@ -369,7 +369,7 @@ Public Class FunctionsCosts
                             Return False
                         End If
                     Else
-                        rsState = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lStateID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                        rsState = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lStateID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                         Do While Not rsState.EOF
                             cQuantity = rsState("Quantity").cValue
                             cCostValue = rsState("CalcPrice").cValue / rsState("Quantity").cValue
@@ -385,7 +385,7 @@ Public Class FunctionsCosts
     Public Shared Function gbInsertStateCostInformationMaterial(ByVal oClientInfo As ClientInfo, ByVal lProductionOrderID As Integer, ByVal lProductionOrderPosID As Integer, ByVal lProductionOrderPositionStateID As Integer, ByVal lProductID As Integer, ByVal cQuantity As Decimal, ByVal cCostValue As Decimal, ByVal bComponent As Boolean) As Boolean
         Dim rsCostTypes As Recordset
 
-        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationCostTypeDefaults", "UseProductionPos=-1", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationCostTypeDefaults", "UseProductionPos=-1", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rsCostTypes.EOF
 
             ' The position's actual unit cost is written once for every default cost type flagged
@@ -397,7 +397,7 @@ Public Class FunctionsCosts
         ' Plan records of this position (state 0) whose cost type is not a UseProductionPos
         ' default are carried over as actual records under state 1. That nonzero state lets
         ' gbDeleteStateCostInformationPos remove them on the next run.
-        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductionOrderCosts.*", "tdProductionOrderCosts  left join tdCalculationCostTypeDefaults on  tdCalculationCostTypeDefaults.CostTypeID = tdProductionOrderCosts.CostTypeID", "ProductionOrderPosID = " & lProductionOrderPosID & " and ProductionOrderPosStateID = 0 and (UseProductionPos=0 or  UseProductionPos is null)", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductionOrderCosts.*", "tdProductionOrderCosts  left join tdCalculationCostTypeDefaults on  tdCalculationCostTypeDefaults.CostTypeID = tdProductionOrderCosts.CostTypeID", "ProductionOrderPosID = " & lProductionOrderPosID & " and ProductionOrderPosStateID = 0 and (UseProductionPos=0 or  UseProductionPos is null)", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rsCostTypes.EOF
             If Not gbInsertCostInformation(oClientInfo, wfEnumCostRecordType.wfProduct, lProductionOrderID, lProductionOrderPosID, 1, rsCostTypes("CostTypeID").lValue, rsCostTypes("CostValue").cValue, rsCostTypes("Quantity").lValue, 0, 1, 0) Then Return False
             rsCostTypes.MoveNext()
@@ -411,10 +411,10 @@ Public Class FunctionsCosts
         Dim cQuantityCost As Decimal, cConfirmQuantityCost As Decimal, cQuantity As Decimal, cQuantityBaseTime As Decimal, cSumConfirmQuantity As Decimal, cQuantityResourceCost As Decimal
         Dim lCount As Integer
         Dim sColumns As String, sTables As String
-        lCount = DataMethods.glGetDBValue(oClientInfo, "count(*)", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lCostStateID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        lCount = DataMethods.glGetDBValue(oClientInfo, "count(*)", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lCostStateID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         ' Total confirmed quantity of the position in the cost state; cost-per-unit types below
         ' use it as their quantity.
-        cSumConfirmQuantity = DataMethods.gcGetDBValue(oClientInfo, "Sum(Quantity)", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lCostStateID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        cSumConfirmQuantity = DataMethods.gcGetDBValue(oClientInfo, "Sum(Quantity)", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lCostStateID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         'here the PPS is the anchor to all quantity's if times and costs are summed up
 
         sColumns = "tdProductionOrderPositionStates.ProductionOrderPosID, sum(Quantity) as Quantity, min(ComponentBaseQuantity) as ComponentBaseQuantity," & _
@@ -427,7 +427,7 @@ Public Class FunctionsCosts
         Dim rs As Recordset
         ' Costs are summed per cost type and reference key. Time costs and resource costs are
         ' excluded here; resource costs follow in their own block.
-        rs = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sTables, "tdProductionOrderPositionStates.ProductionOrderPosID=" & lProductionOrderPosID & " AND tdProductionOrderPositionStates.StateID=" & lCostStateID & " and istimecost=0 AND isResourceCost = 0", "tdProductionOrderPositionStates.ProductionOrderPosID,tdProductionOrderPositionStateCosts.CostTypeID,ReferenceKeyID", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rs = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sTables, "tdProductionOrderPositionStates.ProductionOrderPosID=" & lProductionOrderPosID & " AND tdProductionOrderPositionStates.StateID=" & lCostStateID & " and istimecost=0 AND isResourceCost = 0", "tdProductionOrderPositionStates.ProductionOrderPosID,tdProductionOrderPositionStateCosts.CostTypeID,ReferenceKeyID", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rs.EOF
             cQuantity = 0
             If rs("IsFixedAll").bValue Then cQuantity = 1
@@ -441,7 +441,7 @@ Public Class FunctionsCosts
             rs.MoveNext()
         Loop
 
-        lCount = DataMethods.glGetDBValue(oClientInfo, "count(*)", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lTimeStateID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        lCount = DataMethods.glGetDBValue(oClientInfo, "count(*)", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lTimeStateID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         sColumns = "tdCostTypes.IsFixedAll,tdCostTypes.isFixedperprocess,tdCostTypes.isCostperUnit,tdCostTypes.CostTypeID,tdWorkProcessTimes.WagePerTime,tdWorkProcessTimes.WageTimeUnit,tdProductionOrderPositionStateTimes.TimeValue,tdProductionOrderPositionStateTimes.Quantity,tdProductionOrderPositionTimes.ResourceID"
         sTables = "tdProductionOrderPositionStateTimes inner join tdProductionOrderPositionTimes " & _
@@ -451,13 +451,13 @@ Public Class FunctionsCosts
                     "inner join tdCostTypes on tdWorkProcessTimes.CostTypeID = tdCostTypes.CostTypeID"
         ' Only process times (IsResourceTime = 0) are read here; each time row is written
         ' separately and rows with the same key are merged by averaging.
-        rs = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sTables, "tdProductionOrderPositionStates.ProductionOrderPosID=" & lProductionOrderPosID & " AND tdProductionOrderPositionStates.StateID=" & lTimeStateID & " AND tdProductionOrderPositionTimes.IsResourceTime = 0", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rs = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sTables, "tdProductionOrderPositionStates.ProductionOrderPosID=" & lProductionOrderPosID & " AND tdProductionOrderPositionStates.StateID=" & lTimeStateID & " AND tdProductionOrderPositionTimes.IsResourceTime = 0", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rs.EOF
             cConfirmQuantityCost = DataMethods.gcGetDBValue(oClientInfo, "sum(tdProductionOrderPositionStateTimes.Quantity)", "tdProductionOrderPositionStateTimes inner join tdProductionOrderPositionTimes " & _
                     "on tdProductionOrderPositionTimes.OrderPosTimeID= tdProductionOrderPositionStateTimes.PosTimeID " & _
                     "inner join tdWorkProcessTimes on tdWorkProcessTimes.WorkProcessTimeID = tdProductionOrderPositionTimes.WorkProcessTimeID inner join tdProductionOrderPositionStates " & _
                     "on tdProductionOrderPositionStates.ProductionOrderPositionStateID = tdProductionOrderPositionStateTimes.ProductionOrderPosStateID " & _
-                    "inner join tdCostTypes on tdWorkProcessTimes.CostTypeID = tdCostTypes.CostTypeID", "tdProductionOrderPositionStates.ProductionOrderPosID=" & lProductionOrderPosID & " AND tdProductionOrderPositionStates.StateID=" & lTimeStateID & " AND tdProductionOrderPositionTimes.IsResourceTime = 0 AND tdCostTypes.CostTypeID = " & rs("CostTypeID").lValue, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                    "inner join tdCostTypes on tdWorkProcessTimes.CostTypeID = tdCostTypes.CostTypeID", "tdProductionOrderPositionStates.ProductionOrderPosID=" & lProductionOrderPosID & " AND tdProductionOrderPositionStates.StateID=" & lTimeStateID & " AND tdProductionOrderPositionTimes.IsResourceTime = 0 AND tdCostTypes.CostTypeID = " & rs("CostTypeID").lValue, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             cQuantity = 0
             cQuantityBaseTime = 0
             If rs("IsFixedAll").bValue Then
@@ -493,7 +493,7 @@ Public Class FunctionsCosts
                     "inner join tdProductionOrderPositions on tdProductionOrderPositions.ProductionOrderPosID = tdProductionOrderPositionStates.ProductionOrderPosID"
 
         ' Resource costs are grouped by resource as well, so each resource keeps its own record.
-        rs = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sTables, "tdProductionOrderPositionStates.ProductionOrderPosID=" & lProductionOrderPosID & " AND tdProductionOrderPositionStates.StateID=" & lCostStateID & " and istimecost=0 AND isResourceCost = -1", "tdProductionOrderPositionStates.ProductionOrderPosID,tdProductionOrderPositionStateCosts.CostTypeID,ReferenceKeyID,resourceID", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rs = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sTables, "tdProductionOrderPositionStates.ProductionOrderPosID=" & lProductionOrderPosID & " AND tdProductionOrderPositionStates.StateID=" & lCostStateID & " and istimecost=0 AND isResourceCost = -1", "tdProductionOrderPositionStates.ProductionOrderPosID,tdProductionOrderPositionStateCosts.CostTypeID,ReferenceKeyID,resourceID", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rs.EOF
             cQuantity = 0
             If rs("IsFixedAll").bValue Then cQuantity = 1
@@ -511,13 +511,13 @@ Public Class FunctionsCosts
                     "inner join tdCostTypes on tdWorkProcessResourceTimes.CostTypeID = tdCostTypes.CostTypeID"
         ' Resource times are linked through WorkProcessTimeID to the resource time table's
         ' WorkProcessResourceTimeID, and only rows with IsResourceTime = -1 are read.
-        rs = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sTables, "tdProductionOrderPositionStates.ProductionOrderPosID=" & lProductionOrderPosID & " AND tdProductionOrderPositionStates.StateID=" & lTimeStateID & " AND tdProductionOrderPositionTimes.IsResourceTime = -1", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rs = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sTables, "tdProductionOrderPositionStates.ProductionOrderPosID=" & lProductionOrderPosID & " AND tdProductionOrderPositionStates.StateID=" & lTimeStateID & " AND tdProductionOrderPositionTimes.IsResourceTime = -1", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rs.EOF
             cQuantityResourceCost = DataMethods.gcGetDBValue(oClientInfo, "sum(tdProductionOrderPositionStateTimes.Quantity)", "tdProductionOrderPositionStateTimes inner join tdProductionOrderPositionTimes " & _
                     "on tdProductionOrderPositionTimes.OrderPosTimeID= tdProductionOrderPositionStateTimes.PosTimeID " & _
                     "inner join tdWorkProcessResourceTimes on tdWorkProcessResourceTimes.WorkProcessResourceTimeID = tdProductionOrderPositionTimes.WorkProcessTimeID  inner join tdProductionOrderPositionStates " & _
                     "on tdProductionOrderPositionStates.ProductionOrderPositionStateID = tdProductionOrderPositionStateTimes.ProductionOrderPosStateID " & _
-                    "inner join tdCostTypes on tdWorkProcessResourceTimes.CostTypeID = tdCostTypes.CostTypeID", "tdProductionOrderPositionStates.ProductionOrderPosID=" & lProductionOrderPosID & " AND tdProductionOrderPositionStates.StateID=" & lTimeStateID & " AND tdProductionOrderPositionTimes.IsResourceTime = -1 and tdCostTypes.CostTypeID=" & rs("CostTypeID").lValue, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                    "inner join tdCostTypes on tdWorkProcessResourceTimes.CostTypeID = tdCostTypes.CostTypeID", "tdProductionOrderPositionStates.ProductionOrderPosID=" & lProductionOrderPosID & " AND tdProductionOrderPositionStates.StateID=" & lTimeStateID & " AND tdProductionOrderPositionTimes.IsResourceTime = -1 and tdCostTypes.CostTypeID=" & rs("CostTypeID").lValue, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             cQuantity = 0
             cQuantityBaseTime = 0
             If rs("IsFixedAll").bValue Then
@@ -584,7 +584,7 @@ Public Class FunctionsCosts
                                                 " AND ProductionOrderPosID=" & lProductionOrderPosID & _
                                                 " AND ProductionOrderPosStateID=" & lProductionOrderPosStateID & _
                                                 " AND CostTypeID=" & lCostTypeID & _
-                                                " AND ResourceID=" & lResourceID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                                                " AND ResourceID=" & lResourceID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                 ' GET DATA FROM DB TO CALC AVERAGE
                 If lID = 0 Then
@@ -610,7 +610,7 @@ Public Class FunctionsCosts
 
                     sKriterium = "ProductionCostID = " & lID
 
-                    rs = DataMethods.grsGetDBRecordset(oClientInfo, "CostValue,Quantity", "tdProductionOrderCosts", sKriterium, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                    rs = DataMethods.grsGetDBRecordset(oClientInfo, "CostValue,Quantity", "tdProductionOrderCosts", sKriterium, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                     If Not rs.EOF Then
                         cInitQuantity = rs("Quantity").cValue
@@ -690,8 +690,8 @@ Public Class FunctionsCosts
         If Not sField = "" Then
             ' Division-dependent products read the stock info of the current division, all others
             ' that of division 0; only variant 0 is used.
-            bWithDivision = DataMethods.gbGetDBValue(oclientinfo, "DivisionDependency", "tdProducts", "ProductID=" & lProductID, False, Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
-            cCostValue = DataMethods.gcGetDBValue(oclientinfo, sField, "tdProductStockInfo", "ProductID=" & lProductID & " AND VariantID=0 AND DivisionNr=" & BasicFunctions.IIf(bWithDivision, oclientinfo.oClientProperties.lDivisionNr, 0), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+            bWithDivision = DataMethods.gbGetDBValue(oclientinfo, "DivisionDependency", "tdProducts", "ProductID=" & lProductID, False, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+            cCostValue = DataMethods.gcGetDBValue(oclientinfo, sField, "tdProductStockInfo", "ProductID=" & lProductID & " AND VariantID=0 AND DivisionNr=" & BasicFunctions.IIf(bWithDivision, oclientinfo.oClientProperties.lDivisionNr, 0), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
         If bSupplier Then
             'Main Supplier Price
@@ -720,7 +720,7 @@ Public Class FunctionsCosts
         Dim rs As Recordset
 
         rs = DataMethods.grsGetDBRecordset(oClientInfo, "MainSupplier", "tdProducts", _
-                                     "ProductID=" & lProductID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                                     "ProductID=" & lProductID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If Not rs.EOF Then
             lSupplierID = rs("MainSupplier").lValue
         End If
@@ -730,7 +730,7 @@ Public Class FunctionsCosts
 
         rs = Nothing
         rs = DataMethods.grsGetDBRecordset(oClientInfo, "taxation,taxeucountry", _
-                                         "tdSuppliers", "SupplierID=" & lSupplierID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+                                         "tdSuppliers", "SupplierID=" & lSupplierID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If Not rs.EOF Then
             lTaxationID = rs("taxation").lValue
             sTaxEUCountryID = rs("taxeucountry").sValue
@@ -771,7 +771,7 @@ Public Class FunctionsCosts
         Dim rsCostTypes As Recordset
         Dim sErrorMessage As String
 
-        rsTimeTypes = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdComponentTimeTypes", "ComponentTimeTypeID=" & lTimeTypeID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsTimeTypes = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdComponentTimeTypes", "ComponentTimeTypeID=" & lTimeTypeID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If rsTimeTypes.EOF Then
             'Error: TimeType doesn't exist
             sErrorMessage = Dictionary.gsTranslate(oclientinfo, "Der verwendete Zeittyp existiert nicht mehr. (ID: $1$)")
@@ -780,7 +780,7 @@ Public Class FunctionsCosts
             oclientinfo.oErrors.bAdd(sErrorMessage)
             Exit Function
         End If
-        rsCostTypes = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdCostTypes", "CostTypeID=" & lCostTypeID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfPlanData)
+        rsCostTypes = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdCostTypes", "CostTypeID=" & lCostTypeID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If rsCostTypes.EOF Then
             'Error: ComponentCostType doesn't exist
             sErrorMessage = Dictionary.gsTranslate(oclientinfo, "Der verwendete Kostentyp existiert nicht mehr. (ID: $1$)")

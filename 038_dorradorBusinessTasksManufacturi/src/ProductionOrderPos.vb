@@ -121,7 +121,7 @@ Public Class ProductionOrderPos
         Dim rs As Sys.Data.Recordset
 
         rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", _
-                                                    "ProductionOrderPosID=" & lProductionOrderPosID & " AND ProductionOrderID=" & lProductionOrderID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.ecReadDatabase)
+                                                    "ProductionOrderPosID=" & lProductionOrderPosID & " AND ProductionOrderID=" & lProductionOrderID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         If Not rs.EOF Then
             If Not Sys.Data.DynamicObjectTools.gbInit(Me.oMember, rs) Then
                 GoTo MyEXITFUNCTION
@@ -146,7 +146,7 @@ MyEXITFUNCTION:
         Dim oPosTime As ProductionOrderPositionTime
 
         rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", _
-                                                    "ParentID=" & lParentID & " AND ProductionOrderID=" & lProductionOrderID, "", "PosIndex", Sys.Data.PublicEnums.wfEnumDataSources.ecReadDatabase)
+                                                    "ParentID=" & lParentID & " AND ProductionOrderID=" & lProductionOrderID, "", "PosIndex", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rs.EOF
             ' A non-zero ReferenceProductionOrderID marks a row that stands for a whole nested
             ' production order. That order is loaded with its positions and added to the row's
@@ -184,7 +184,7 @@ MyEXITFUNCTION:
 
         'Read Times
         rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositionTimes", _
-                                                    "ProductionOrderPosID=" & lParentID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.ecReadDatabase)
+                                                    "ProductionOrderPosID=" & lParentID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rs.EOF
             oPosTime = New ProductionOrderPositionTime
             If Not Sys.Data.DynamicObjectTools.gbInit(oPosTime.oMember, rs) Then
@@ -197,7 +197,7 @@ MyEXITFUNCTION:
 
         'Read Costs
         rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositionCosts", _
-                                                    "ProductionOrderPosID=" & lParentID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.ecReadDatabase)
+                                                    "ProductionOrderPosID=" & lParentID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rs.EOF
             oPosCost = New ProductionOrderPositionCost
             If Not Sys.Data.DynamicObjectTools.gbInit(oPosCost.oMember, rs) Then
@@ -231,7 +231,7 @@ MyEXITFUNCTION:
             ' Only unbooked rows (Booked NULL or 0) are read. Sorting by VariantID is needed
             ' by msGetVariantXml, which groups serials by consecutive VariantID.
             rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPosSerialNumbers", _
-                                                        "OrderPosID=" & lProductionOrderPosID & " AND (Booked IS NULL OR Booked=0)", "", "VariantID", Sys.Data.PublicEnums.wfEnumDataSources.ecReadDatabase)
+                                                        "OrderPosID=" & lProductionOrderPosID & " AND (Booked IS NULL OR Booked=0)", "", "VariantID", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             Do While Not rs.EOF
                 oPosSerial = New ProductionOrderPosSerial
                 If Not Sys.Data.DynamicObjectTools.gbInit(oPosSerial.oMember, rs) Then
@@ -243,7 +243,7 @@ MyEXITFUNCTION:
             rs.Close()
 
             rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPosCharges", _
-                                                        "OrderPosID=" & lProductionOrderPosID & " AND (Booked IS NULL OR Booked=0)", "", "VariantID", Sys.Data.PublicEnums.wfEnumDataSources.ecReadDatabase)
+                                                        "OrderPosID=" & lProductionOrderPosID & " AND (Booked IS NULL OR Booked=0)", "", "VariantID", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             Do While Not rs.EOF
                 oPosCharge = New ProductionOrderPosCharge
                 If Not Sys.Data.DynamicObjectTools.gbInit(oPosCharge.oMember, rs) Then
@@ -253,7 +253,7 @@ MyEXITFUNCTION:
                 rs.MoveNext()
             Loop
             rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPrintStates", _
-                                                        "ProductionOrderPosID=" & lProductionOrderPosID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.ecReadDatabase)
+                                                        "ProductionOrderPosID=" & lProductionOrderPosID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             Do While Not rs.EOF
                 oPrintState = New ProductionOrderPrintState
                 If Not Sys.Data.DynamicObjectTools.gbInit(oPrintState.oMember, rs) Then
@@ -569,7 +569,7 @@ MyEXITFUNCTION:
                                                 "  AND ProductID=" & oMember.get_lProp("ReferenceKeyID") & _
                                                 "   AND IsSerialNumber=-1)", _
                                                 "tdProducts inner join tdProducttypes on tdProducts.productType = tdProducttypes.productTypeID", "ProductID=" & oMember.get_lProp("ReferenceKeyID"), "", "", _
-                                            Sys.Data.PublicEnums.wfEnumDataSources.ecReadDatabase)
+                                            Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             ' Uses the -1/0 truth convention written into the XML below, since CInt(True) is
             ' -1.
             bVariant = CInt(BasicFunctions.IIf(rs.Fields("HasVariants").lValue > 0, CInt(-1), CInt(0)))
@@ -577,7 +577,7 @@ MyEXITFUNCTION:
 
             sVariantXml = "<Params>"
             sVariantXml = sVariantXml & "<ProductID>" & oMember.get_lProp("ReferenceKeyID") & "</ProductID>"
-            sVariantXml = sVariantXml & "<ProductNumber>" & XmlFunctions.gsXMLEncode(DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" & oMember.get_lProp("ReferenceKeyID"), "", Sys.Data.PublicEnums.wfEnumDataSources.ecReadDatabase)) & "</ProductNumber>"
+            sVariantXml = sVariantXml & "<ProductNumber>" & XmlFunctions.gsXMLEncode(DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" & oMember.get_lProp("ReferenceKeyID"), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) & "</ProductNumber>"
             sVariantXml = sVariantXml & "<Matchcode>" & XmlFunctions.gsXMLEncode(oMember.get_sProp("DescriptionText")) & "</Matchcode>"
             sVariantXml = sVariantXml & "<Quantity>" & cQuantity & "</Quantity>"
             sVariantXml = sVariantXml & "<Unit>" & XmlFunctions.gsXMLEncode(oMember.get_sProp("ComponentPosUnit")) & "</Unit>"
@@ -651,7 +651,7 @@ MyEXITFUNCTION:
                         sVariants = sVariants & "<Variant>"
                         lSerialCount = lSerialCount + 1
                         sVariants = sVariants & "<VariantID>" & oMemberCharge.oMember.get_lProp("VariantID") & "</VariantID>"
-                        sVariants = sVariants & "<VariantDesc>" & XmlFunctions.gsXMLEncode(DataMethods.gsGetDBValue(oClientInfo, "ChargeNumber", "tdDimensionCombinations dc INNER JOIN tdCharges c ON dc.DimensionValueID = c.ChargeID", "VariantID=" & oMemberCharge.oMember.get_lProp("VariantID"), "", Sys.Data.PublicEnums.wfEnumDataSources.ecReadDatabase)) & "</VariantDesc>"
+                        sVariants = sVariants & "<VariantDesc>" & XmlFunctions.gsXMLEncode(DataMethods.gsGetDBValue(oClientInfo, "ChargeNumber", "tdDimensionCombinations dc INNER JOIN tdCharges c ON dc.DimensionValueID = c.ChargeID", "VariantID=" & oMemberCharge.oMember.get_lProp("VariantID"), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) & "</VariantDesc>"
                         Try
                             ' Looks up the serial group stored under this batch's VariantID.
                             ' If the lookup fails, the variant gets an empty IdentGroups

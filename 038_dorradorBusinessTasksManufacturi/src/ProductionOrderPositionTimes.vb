@@ -115,7 +115,7 @@ Public Class ProductionOrderPositionTime
 
         oRs = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositionTimes", _
                                 "OrderPosTimeID=" & lProductionOrderPosTimeID, _
-                                "", "", wfEnumDataSources.sdDBTransaction)
+                                "", "", wfEnumDataSources.wfDataSourceData)
 
         If Not oRs.EOF Then
             If gbInit(oMember, oRs) = False Then
@@ -146,11 +146,11 @@ Public Class ProductionOrderPositionTime
         ''Berechnen der Basiszeit in Sekunden
         'Als erstes den Multiplikationsfaktor aus der tdTimeUnits ziehen:
         Dim lUnitFactor As Integer = glGetDBValue(oClientInfo, "UnitFactor", "tdTimeUnits", _
-                   "UnitName='" & Replace(oMember.get_sProp("TimeUnit", ""), "'", "''") & "'", 0, wfEnumDataSources.sdDBTransaction)
+                   "UnitName='" & Replace(oMember.get_sProp("TimeUnit", ""), "'", "''") & "'", 0, wfEnumDataSources.wfDataSourceData)
 
         'Die Zeit mit dem Faktor multiplizieren
         If glGetDBValue(oClientInfo, "IsDivide", "tdTimeUnits", _
-                   "UnitName='" & Replace(oMember.get_sProp("TimeUnit", ""), "'", "''") & "'", 0, wfEnumDataSources.sdDBTransaction) = True Then
+                   "UnitName='" & Replace(oMember.get_sProp("TimeUnit", ""), "'", "''") & "'", 0, wfEnumDataSources.wfDataSourceData) = True Then
             ' With IsDivide set, the time is divided by the factor. VB "/" gives a Double, so
             ' TimeValue 90 with factor 60 gives 1.5.
             oMember.set_Prop("BaseTimeValue", oMember.get_lProp("TimeValue", 0) / lUnitFactor)
@@ -193,7 +193,7 @@ Public Class ProductionOrderPositionTime
                     Else
                         ''Fehler:
                         oClientInfo.LogSysEvent("Fehler beim Speichern der Produktionsauftragspositionzeit:" & sSql)
-                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionzeit:" & sSql, "", wfEnumErrorTypes.etErrorMsg, 0)
+                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionzeit:" & sSql, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
                 Else
 
@@ -203,7 +203,7 @@ Public Class ProductionOrderPositionTime
                                & "Values(" & sValues & "):" _
                                & "Errors(" & sErrors & ")")
 
-                    oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionzeit:" & sErrors, "", wfEnumErrorTypes.etErrorMsg, 0)
+                    oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionzeit:" & sErrors, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                 End If
 
             Else
@@ -228,7 +228,7 @@ Public Class ProductionOrderPositionTime
                         oClientInfo.LogSysEvent("Fehler beim Speichern der Produktionsauftragspositionzeit:Update(" _
                                    & sValues & "):" _
                                    & "Errors(" & sErrors & ")")
-                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionzeit:" & sErrors, "", wfEnumErrorTypes.etErrorMsg, 0)
+                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionzeit:" & sErrors, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
                 End If
 
@@ -236,7 +236,7 @@ Public Class ProductionOrderPositionTime
 
         Catch ex As Exception
             oClientInfo.LogSysEvent("Fehler beim Speichern der Produktionsauftragspositionzeit:" & ex.Message)
-            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionzeit:" & ex.Message, "", wfEnumErrorTypes.etErrorMsg, 0)
+            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionzeit:" & ex.Message, "", wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
     End Function
 
@@ -400,7 +400,7 @@ Public Class ProductionOrderPosSerial
         ' Rows are filtered on both the position and the order ID.
         oRs = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPosSerialNumbers", _
                                 "OrderPosID=" & lProductionOrderPosID & " AND OrderID=" & lProductionOrderID, _
-                                "", "", wfEnumDataSources.sdDBTransaction)
+                                "", "", wfEnumDataSources.wfDataSourceData)
 
         If Not oRs.EOF Then
             If gbInit(oMember, oRs) = False Then
@@ -432,7 +432,7 @@ Public Class ProductionOrderPosSerial
                                 "OrderID=" & lOrderID & " AND OrderPosID=" & lOrderPosID & _
                                 " AND VariantID=" & oMember.get_lProp("VariantID", 0) & _
                                 " AND IdentGroup=" & oMember.get_lProp("IdentGroup", 0), _
-                                wfEnumDataSources.sdDBTransaction)
+                                wfEnumDataSources.wfDataSourceData)
 
             'Daten sichern
             sTableDefXml = oClientInfo.sAppPath _
@@ -454,7 +454,7 @@ Public Class ProductionOrderPosSerial
                     Else
                         ''Fehler:
                         oClientInfo.LogSysEvent("Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sSql)
-                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sSql, "", wfEnumErrorTypes.etErrorMsg, 0)
+                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sSql, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
                 Else
                     ''Fehler:
@@ -463,7 +463,7 @@ Public Class ProductionOrderPosSerial
                                & "Values(" & sValues & "):" _
                                & "Errors(" & sErrors & ")")
 
-                    oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sErrors, "", wfEnumErrorTypes.etErrorMsg, 0)
+                    oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sErrors, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                 End If
             Else
                 If gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sProductionOrderPosSerialXML, sTableDefXml, sValues, sErrors, False, -1) = True Then
@@ -480,7 +480,7 @@ Public Class ProductionOrderPosSerial
                         oClientInfo.LogSysEvent("Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:Update(" _
                                    & sValues & "):" _
                                    & "Errors(" & sErrors & ")")
-                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sErrors, "", wfEnumErrorTypes.etErrorMsg, 0)
+                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sErrors, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
                 End If
             End If
@@ -491,7 +491,7 @@ Public Class ProductionOrderPosSerial
 
         Catch ex As Exception
             oClientInfo.LogSysEvent("Fehler beim Speichern der Produktionsauftragsposition:" & ex.Message)
-            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragsposition:" & ex.Message, "", wfEnumErrorTypes.etErrorMsg, 0)
+            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragsposition:" & ex.Message, "", wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
     End Function
 

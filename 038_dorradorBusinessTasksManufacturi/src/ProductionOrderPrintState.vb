@@ -146,11 +146,11 @@ Public Class ProductionOrderPrintState
                         gbSave = True
                     Else
                         oClientInfo.LogSysEvent("Fehler beim Speichern der Produktionsauftragsdruckstatus:" & sSQL)
-                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragsdruckstatus:" & sSQL, "", wfEnumErrorTypes.wfErrSave)
+                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragsdruckstatus:" & sSQL, "", wfEnumErrorTypes.wfErrorTypeError)
                     End If
                 Else
                     Call oClientInfo.LogSysEvent("Fehler beim Speichern der Produktionsauftragsdruckstatus:Fields(" & sInsertFields & "):Values(" & sInsertValues & "):Errors(" & sError & ")")
-                    Call oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragsdruckstatus:" & sError, "", wfEnumErrorTypes.wfErrSave)
+                    Call oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragsdruckstatus:" & sError, "", wfEnumErrorTypes.wfErrorTypeError)
                 End If
             Else
                 'Update
@@ -160,7 +160,7 @@ Public Class ProductionOrderPrintState
                         gbSave = True
                     Else
                         Call oClientInfo.LogSysEvent("Fehler beim Speichern der Produktionsauftragsdruckstatus:Update(" & sSetSQL & "):Errors(" & sError & ")")
-                        Call oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragsdruckstatus:" & sError, "", wfEnumErrorTypes.wfErrSave)
+                        Call oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragsdruckstatus:" & sError, "", wfEnumErrorTypes.wfErrorTypeError)
                     End If
                 End If
             End If
@@ -168,7 +168,7 @@ Public Class ProductionOrderPrintState
 
         Catch ex As Exception
             Call oClientInfo.LogSysEvent("Fehler beim Speichern der Produktionsauftragsdruckstatus:" & ex.Message)
-            Call oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragsdruckstatus:" & ex.Message, "", wfEnumErrorTypes.wfErrSave)
+            Call oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragsdruckstatus:" & ex.Message, "", wfEnumErrorTypes.wfErrorTypeError)
         End Try
     End Function
 

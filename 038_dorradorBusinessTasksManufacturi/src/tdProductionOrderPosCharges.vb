@@ -112,7 +112,7 @@ Public Class ProductionOrderPosCharge
         Dim oRS As Recordset
         oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPosCharges", _
                                                 "OrderPosID=" & lProductionOrderPosID & " AND OrderID=" & lProductionOrderID, _
-                                                "", "", wfEnumDataSources.wfDataSourceDefault)
+                                                "", "", wfEnumDataSources.wfDataSourceData)
         If Not oRS.EOF Then
             If Not DynamicObjectTools.gbInit(oMember, oRS) Then Exit Function
         End If
@@ -162,14 +162,14 @@ Public Class ProductionOrderPosCharge
                     Else
                         sError = "Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sSQL
                         oClientInfo.LogSysEvent(sError)
-                        oClientInfo.oErrors.bAdd(0, sError, "", wfEnumErrorTypes.wfError, 0)
+                        oClientInfo.oErrors.bAdd(0, sError, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
                 Else
                     oClientInfo.LogSysEvent("Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" _
                                                 & "Fields(" & sFields & "):" _
                                                 & "Values(" & sValues & "):" _
                                                 & "Errors(" & sErrors & ")")
-                    oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sErrors, "", wfEnumErrorTypes.wfError, 0)
+                    oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sErrors, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                 End If
             Else
                 If TableDefFunctions.gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sXml, sBaseTable, sUpdate, sErrors, False, -1) Then
@@ -184,7 +184,7 @@ Public Class ProductionOrderPosCharge
                         oClientInfo.LogSysEvent("Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" _
                                                     & "Update(" & sUpdate & "):" _
                                                     & "Errors(" & sErrors & ")")
-                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sErrors, "", wfEnumErrorTypes.wfError, 0)
+                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sErrors, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
                 End If
             End If
@@ -194,7 +194,7 @@ Public Class ProductionOrderPosCharge
             msXMLLoadValues = sXml
         Catch ex As Exception
             oClientInfo.LogSysEvent("Fehler beim Speichern der Produktionsauftragsposition:" & ex.Message)
-            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragsposition:" & ex.Message, "", wfEnumErrorTypes.wfError, 0)
+            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragsposition:" & ex.Message, "", wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
 
     End Function

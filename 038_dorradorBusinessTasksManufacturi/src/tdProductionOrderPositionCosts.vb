@@ -123,7 +123,7 @@ Public Class ProductionOrderPositionCost
 
         oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositionCosts", _
                                                 "OrderPosCostID=" & lProductionOrderPosCostID, _
-                                                "", "", wfEnumDataSources.wfDataSourceDefault)
+                                                "", "", wfEnumDataSources.wfDataSourceData)
         If Not oRS.EOF Then
             If Not DynamicObjectTools.gbInit(oMember, oRS) Then Exit Function
         End If
@@ -172,14 +172,14 @@ Public Class ProductionOrderPositionCost
                     Else
                         sError = "Fehler beim Speichern der Produktionsauftragspositionkosten:" & sSQL
                         oClientInfo.LogSysEvent(sError)
-                        oClientInfo.oErrors.bAdd(0, sError, "", wfEnumErrorTypes.wfError, 0)
+                        oClientInfo.oErrors.bAdd(0, sError, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
                 Else
                     oClientInfo.LogSysEvent("Fehler beim Speichern der Produktionsauftragspositionkosten:" _
                                                 & "Fields(" & sFields & "):" _
                                                 & "Values(" & sValues & "):" _
                                                 & "Errors(" & sErrors & ")")
-                    oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionkosten:" & sErrors, "", wfEnumErrorTypes.wfError, 0)
+                    oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionkosten:" & sErrors, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                 End If
             Else
                 If TableDefFunctions.gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sXml, sBaseTable, sUpdate, sErrors, False, -1) Then
@@ -195,13 +195,13 @@ Public Class ProductionOrderPositionCost
                         oClientInfo.LogSysEvent("Fehler beim Speichern der Produktionsauftragspositionkosten:" _
                                                     & "Update(" & sUpdate & "):" _
                                                     & "Errors(" & sErrors & ")")
-                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionkosten:" & sErrors, "", wfEnumErrorTypes.wfError, 0)
+                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionkosten:" & sErrors, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
                 End If
             End If
         Catch ex As Exception
             oClientInfo.LogSysEvent("Fehler beim Speichern der Produktionsauftragspositionkosten:" & ex.Message)
-            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionkosten:" & ex.Message, "", wfEnumErrorTypes.wfError, 0)
+            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragspositionkosten:" & ex.Message, "", wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
     End Function
 

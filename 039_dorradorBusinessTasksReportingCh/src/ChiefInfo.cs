@@ -1191,7 +1191,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 				}
 			}
 
-			rs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sQry, wfEnumDataSources.wfCLIENTSERVERDATA);
+			rs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sQry, wfEnumDataSources.wfDataSourceData);
 
 			while (!rs.EOF)
 			{

@@ -171,17 +171,17 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 				+" "+Extensions.gs2Sql(gsCurrUnitInternal(oClientInfo, -1))+" AS CurrUnit";
 			sGroupBy=saColumns[lShowMode];
 			oRs=grsGetDBRecordsetPage(oClientInfo, oListView.lPage, oListView.lPageSize, sColumns,
-				sFrom, sClause, sGroupBy, sOrderBy, wfEnumDataSources.AccountingDB);
+				sFrom, sClause, sGroupBy, sOrderBy, wfEnumDataSources.wfDataSourceData);
 			oListView.oRows.SetRecordset(oRs, true);
 			oRs.Close();
 			// The totals use the full filter, not the current page, so the totals row does not
 			// change as the user pages.
-			oRs=grsGetDBRecordset(oClientInfo, "SUM(Turnover) AS SumTurnover", sFrom, sClauseSales, "", "", wfEnumDataSources.AccountingDB);
+			oRs=grsGetDBRecordset(oClientInfo, "SUM(Turnover) AS SumTurnover", sFrom, sClauseSales, "", "", wfEnumDataSources.wfDataSourceData);
 			if(!oRs.EOF)
 				cSumTurnover=oRs["SumTurnover"].cValue;
 			if(bCompareValues)
 			{
-				oRs=grsGetDBRecordset(oClientInfo, "SUM(Turnover) AS SumTurnover", sFrom, sClauseSalesPrev, "", "", wfEnumDataSources.AccountingDB);
+				oRs=grsGetDBRecordset(oClientInfo, "SUM(Turnover) AS SumTurnover", sFrom, sClauseSalesPrev, "", "", wfEnumDataSources.wfDataSourceData);
 				if (!oRs.EOF)
 					cSumTurnoverPrev = oRs["SumTurnover"].cValue;
 			}
@@ -202,7 +202,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 				oRow.set_Value(4, gsCurrUnitInternal(oClientInfo, -1));
 			// The count of distinct group values uses the same filter as the page query, so the
 			// pager matches the rows shown.
-			oListView.lRecordCountTotal=glGetDBCount(oClientInfo, sFrom, sClause, "DISTINCT "+saGroupCols[lShowMode], wfEnumDataSources.AccountingDB);
+			oListView.lRecordCountTotal=glGetDBCount(oClientInfo, sFrom, sClause, "DISTINCT "+saGroupCols[lShowMode], wfEnumDataSources.wfDataSourceData);
 			return true;
 		}
 
@@ -320,7 +320,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 				else
 				{
 					sParentGroup=gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups",
-						"CustomerGroupName=" + gsStr2Sql(sCustomerGroup), "", wfEnumDataSources.AccountingDB);
+						"CustomerGroupName=" + gsStr2Sql(sCustomerGroup), "", wfEnumDataSources.wfDataSourceData);
 					if(sParentGroup.bIsNotNullOrEmpty())
 						sClause = gsClauseAnd(sClause,
 							"c.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + gsStr2Sql(sParentGroup + "%") + ")");
@@ -348,7 +348,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 				else
 				{
 					sParentGroup=gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups",
-						"ProductGroupName=" + gsStr2Sql(sCustomerGroup), "", wfEnumDataSources.AccountingDB);
+						"ProductGroupName=" + gsStr2Sql(sCustomerGroup), "", wfEnumDataSources.wfDataSourceData);
 					if(sParentGroup.bIsNotNullOrEmpty())
 						sClause = gsClauseAnd(sClause,
 							"p.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + gsStr2Sql(sParentGroup + "%") + ")");

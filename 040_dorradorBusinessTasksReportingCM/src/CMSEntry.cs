@@ -111,7 +111,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 					SQL = "SELECT ContactNumber,Matchcode FROM tdContacts WHERE AddressID=$01 AND $02 ORDER BY ContactNumber";
 					SQL = dorrador.Sys.Tools.StringFunctions.Replace(SQL, "$01", rsReturn.Fields["EntityAddresses"].sValue, true);
 					SQL = dorrador.Sys.Tools.StringFunctions.Replace(SQL, "$02", "(InActive=0 AND CMSEntry=-1)", true);
-					Recordset rsSubContact = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, SQL, PublicEnums.wfEnumDataSources.CurrentDatasource);
+					Recordset rsSubContact = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, SQL, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					while (!(rsSubContact.EOF ))
 					{
 						rsSub.AddNew();
@@ -156,10 +156,10 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 				retval.gAddItem("", PublicEnums.wfEnumAligns.AlignRight, "");
 			}	
 			retval.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.AlignRight, "");
-			lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdAddresses a", dorrador.Sys.Tools.StringFunctions.Replace(Clause, "$01", "a.", true), "*", PublicEnums.wfEnumDataSources.CurrentDatasource);
+			lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdAddresses a", dorrador.Sys.Tools.StringFunctions.Replace(Clause, "$01", "a.", true), "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// With contacts, the total is addresses plus contacts.
 			if (chkWithContacts == -1)
-				lCount += dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdContacts c LEFT JOIN tdAddresses a ON a.AddressID=c.AddressID", dorrador.Sys.Tools.StringFunctions.Replace(Clause, "$01", "c.", true), "*", PublicEnums.wfEnumDataSources.CurrentDatasource);
+				lCount += dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdContacts c LEFT JOIN tdAddresses a ON a.AddressID=c.AddressID", dorrador.Sys.Tools.StringFunctions.Replace(Clause, "$01", "c.", true), "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			retval.gAddItem(DataTypeFunctions.gsCStr(lCount), PublicEnums.wfEnumAligns.AlignRight, "");
 			return retval;
 		}
@@ -173,7 +173,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			string Clause = "(InActive=0 AND CMSEntry=-1)";
 			Clause = DataTools.gsClauseAnd(Clause, msGetClauseBody(oClientInfo, sParams, 0));
 			retCount = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.CurrentPage);
-			count = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdAddresses a", Clause, "*", PublicEnums.wfEnumDataSources.CurrentDatasource);
+			count = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdAddresses a", Clause, "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// Ceiling division: 45 addresses at page size 20 give 44/20+1 = 3 pages, and no rows
 			// give 0 pages. Only addresses with portal access themselves are counted here.
 			if (count > 0)

@@ -77,7 +77,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			// Sort text that does not match the column-list pattern is dropped entirely.
 			if (!Regex.IsMatch(strOrder, OrderListPattern, RegexOptions.IgnoreCase))
 				strOrder = string.Empty;
-			Recordset rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, iPageSize, strFields, strTables, strClause, "", strOrder, PublicEnums.wfEnumDataSources.CurrentDatasource);
+			Recordset rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, iPageSize, strFields, strTables, strClause, "", strOrder, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!(rs.EOF))
 			{
 				//fill detail
@@ -112,7 +112,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			// The joins must match the body's table list, since the filter and the row count have
 			// to agree with what the body pages through.
 			count = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdCMSLog " + " left join tdCMSSites on tdcmslog.SiteID=tdcmssites.SiteID " + 
-							" left join tdCMSSiteGroups on tdcmslog.GroupID=tdCMSSiteGroups.SitegroupID", Clause, "*", PublicEnums.wfEnumDataSources.CurrentDatasource);
+							" left join tdCMSSiteGroups on tdcmslog.GroupID=tdCMSSiteGroups.SitegroupID", Clause, "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// Ceiling division: 41 rows at page size 20 give 3 pages, and no rows give 0 pages.
 			if (count > 0 )
 				return ((count - 1) / retCount) + 1;

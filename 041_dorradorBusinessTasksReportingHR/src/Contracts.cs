@@ -27,8 +27,8 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                         // The ID goes through glCInt before being placed in the clause, so only a
                         // number reaches the SQL text. Name and number are read in two separate
                         // lookups.
-                        var sPSAName = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PSAName", "tdHRMPersonalServiceAgencies", $"PSAID={sPSAID.glCInt()}", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceLiveData);
-                        var sPSANumber = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PSANumber", "tdHRMPersonalServiceAgencies", $"PSAID={sPSAID.glCInt()}", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceLiveData);
+                        var sPSAName = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PSAName", "tdHRMPersonalServiceAgencies", $"PSAID={sPSAID.glCInt()}", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        var sPSANumber = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PSANumber", "tdHRMPersonalServiceAgencies", $"PSAID={sPSAID.glCInt()}", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         return $"<table style='border:none'><tr><td width=200px style='border:none'><b>{Sys.Main.Dictionary.gsTranslate(oClientInfo, "PSA-Name")}:&nbsp;{sPSAName}</b></td><td width=200px style='border:none'><b>{Sys.Main.Dictionary.gsTranslate(oClientInfo, "PSA-Nummer")}:&nbsp;{sPSANumber}</b></td></TR></table>";
 

@@ -11,7 +11,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
         public int glGetRptPageCount(Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
             // Records gemäss Filterkriterien holen              
-            var l = Sys.Data.DataMethods.glGetDBCount(oClientInfo, msGetTables(), msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceLiveData);
+            var l = Sys.Data.DataMethods.glGetDBCount(oClientInfo, msGetTables(), msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The count uses the same tables and clause as the body, so the page count matches the
             // rows returned.
             if (l > 0)
@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
 
             // Daten abholen
 
-            var cValue = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(AbsenceDayCount*(-SubstractFromTotal))", msGetTables(), sClauseWhere, 0.0M, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceLiveData);
+            var cValue = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(AbsenceDayCount*(-SubstractFromTotal))", msGetTables(), sClauseWhere, 0.0M, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             oRptFooter.gAddItem(cValue.gsFormatNumber(), wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignCenter);
             for (short i = 0; i <= 6; i++)
@@ -113,7 +113,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             var sSQLOrderBy = "lr.EmployeeID,AbsenceStartDate";
 
             var lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.HalfPageSize);
-            var rs = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sbSELECT.ToString(), tables, sClauseWhere, string.Empty, sSQLOrderBy, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceLiveData);
+            var rs = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sbSELECT.ToString(), tables, sClauseWhere, string.Empty, sSQLOrderBy, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (!rs.EOF)
             {
@@ -140,7 +140,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                         // Mutationen vor der Selektionsperiode berücksichtigen
                         decimal cOtherAbsences = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(AbsenceDayCount*SubstractFromTotal)", tables, sClauseWhere
                                 .gsClauseAnd($"AbsenceStartDate<{rs["AbsenceStartDate"].dtValue.gs2Sql()}")
-                                .gsClauseAnd($"lr.EmployeeID={iEmployeeID}"), 0.0M, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceLiveData);
+                                .gsClauseAnd($"lr.EmployeeID={iEmployeeID}"), 0.0M, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         cBalance += cOtherAbsences;
                     }
 

@@ -30,8 +30,8 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             {
                 string sPSAID = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
                 // The PSAID is converted to an integer before it is placed in the WHERE text.
-                string sPSAName = DataMethods.gsGetDBValue(oClientInfo, "PSAName", "tdHRMPersonalServiceAgencies", "PSAID=" + DataTypeFunctions.glCInt(sPSAID), "", Sys.Data.PublicEnums.wfEnumDataSources.DB_Application);
-                string sPSANumber = DataMethods.gsGetDBValue(oClientInfo, "PSANumber", "tdHRMPersonalServiceAgencies", "PSAID=" + DataTypeFunctions.glCInt(sPSAID), "", Sys.Data.PublicEnums.wfEnumDataSources.DB_Application);
+                string sPSAName = DataMethods.gsGetDBValue(oClientInfo, "PSAName", "tdHRMPersonalServiceAgencies", "PSAID=" + DataTypeFunctions.glCInt(sPSAID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                string sPSANumber = DataMethods.gsGetDBValue(oClientInfo, "PSANumber", "tdHRMPersonalServiceAgencies", "PSAID=" + DataTypeFunctions.glCInt(sPSAID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 return "<table style='border:none'><tr><td width=200px style='border:none'><b>" + Dictionary.gsTranslate(oClientInfo, "PSA-Name") + ":&nbsp;" + sPSAName + "</b></td><td width=200px style='border:none'><b>" + Dictionary.gsTranslate(oClientInfo, "PSA-Nummer") + ":&nbsp;" + sPSANumber + "</b></td></TR></table>"; //==MLHIDE
             }
             else

@@ -27,8 +27,8 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                 // grouping uses tdHRMBatchNumbers.PSAID.
                 if (sGroup.bIsNotNullOrEmpty())
                 {
-                    string sPSAName = DataMethods.gsGetDBValue(oClientInfo, "PSAName", "tdHRMPersonalServiceAgencies", "PSAID=" + sGroup.glCInt().ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.UseMandantDatabase);
-                    string sPSANumber = DataMethods.gsGetDBValue(oClientInfo, "PSANumber", "tdHRMPersonalServiceAgencies", "PSAID=" + sGroup.glCInt().ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.UseMandantDatabase);
+                    string sPSAName = DataMethods.gsGetDBValue(oClientInfo, "PSAName", "tdHRMPersonalServiceAgencies", "PSAID=" + sGroup.glCInt().ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    string sPSANumber = DataMethods.gsGetDBValue(oClientInfo, "PSANumber", "tdHRMPersonalServiceAgencies", "PSAID=" + sGroup.glCInt().ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     return "<table style='border:none'><tr><td width=200px style='border:none'>" +
                                  "<b>" + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "PSA-Name") + ":&nbsp;" + sPSAName + "</b></td>" +
                                  "<td width=200px style='border:none'><b>" + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "PSA-Nummer") + ":&nbsp;" + sPSANumber + "</b></td></TR></table>";
@@ -181,7 +181,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             while (!oRs.EOF)
             {
                 // The first slot holds the number of employees stated on the contract itself.
-                oRs.get_Fields(BatchnumberID_Position).Value = DataMethods.glGetDBValue(oClientInfo, "EmployeeCount", "tdHRMBatchNumbers", "BatchnumberID=" + oRs.get_Fields(EmployeeStates0_Position).sValue, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.UseMandantDatabase);
+                oRs.get_Fields(BatchnumberID_Position).Value = DataMethods.glGetDBValue(oClientInfo, "EmployeeCount", "tdHRMBatchNumbers", "BatchnumberID=" + oRs.get_Fields(EmployeeStates0_Position).sValue, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // State 0 and NULL both count as "not assigned".
                 oRs.get_Fields(BatchnumberID_Position + 2).Value = DataMethods.glGetDBCount(oClientInfo, "tdEmployees", "BatchNumberID=" + oRs.get_Fields(EmployeeStates0_Position).sValue + " AND (EmployeeState =0 OR EmployeeState is NULL) ");
                 oRs.get_Fields(BatchnumberID_Position + 3).Value = DataMethods.glGetDBCount(oClientInfo, "tdEmployees", "BatchNumberID=" + oRs.get_Fields(EmployeeStates0_Position).sValue + " AND (EmployeeState =1) ");

@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                 // group. In this report that column is tdEmployees.EmployeeGroup, so it is looked
                 // up here as an EmployeeGroupName.
                 string sGroup = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue");
-                string sEmployeeGroupName = DataMethods.gsGetDBValue(oClientInfo, "EmployeeGroupDesc", "tdEmployeeGroups", "EmployeeGroupName=" + sGroup.gsStr2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.UseMandantDatabase);
+                string sEmployeeGroupName = DataMethods.gsGetDBValue(oClientInfo, "EmployeeGroupDesc", "tdEmployeeGroups", "EmployeeGroupName=" + sGroup.gsStr2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 return "<table style='border:none'><tr><td width=200px style='border:none'>" +
                                 "<b>" + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "MA-Gruppe") + ":&nbsp;" + sEmployeeGroupName + "</b></td></TR></table>";
             }

@@ -55,7 +55,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 				else
                 {
                     // No order filter set, create filter with all order positions
-				    var rsOrderPositions = DataMethods.grsGetDBRecordset(oClientInfo,"ProductionOrderPosID", "tdProductionOrderPositions", "", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfEDS_DBTable);
+				    var rsOrderPositions = DataMethods.grsGetDBRecordset(oClientInfo,"ProductionOrderPosID", "tdProductionOrderPositions", "", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					while (!rsOrderPositions.EOF)
 					{
                         if (sOrderPosIDFilter.bIsNotNullOrEmpty())
@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 					rsOrderPositions.Close();
 				}
 
-			    var rsPosTimes = DataMethods.grsGetDBRecordset(oClientInfo,  "*,ctt.TimeDesc", "tdProductionOrderPositionTimes popt INNER JOIN tdComponentTimeTypes ctt ON popt.TimeTypeID=ctt.ComponentTimeTypeID",  "ProductionOrderPosID IN(" + sOrderPosIDFilter + ")",  "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfEDS_DBTable);
+			    var rsPosTimes = DataMethods.grsGetDBRecordset(oClientInfo,  "*,ctt.TimeDesc", "tdProductionOrderPositionTimes popt INNER JOIN tdComponentTimeTypes ctt ON popt.TimeTypeID=ctt.ComponentTimeTypeID",  "ProductionOrderPosID IN(" + sOrderPosIDFilter + ")",  "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (rsPosTimes.EOF)
 					rsPosTimes.AddNew();
 
@@ -130,7 +130,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 					else
 					{
 						// Nothing set, create filter with all order positions
-						var rsOrderPositions = DataMethods.grsGetDBRecordset(oClientInfo,"ProductionOrderPosID", "tdProductionOrderPositions", "", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfEDS_DBTable);
+						var rsOrderPositions = DataMethods.grsGetDBRecordset(oClientInfo,"ProductionOrderPosID", "tdProductionOrderPositions", "", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						while (!rsOrderPositions.EOF)
 						{
 							if (sOrderPosIDFilter.bIsNotNullOrEmpty())
@@ -147,7 +147,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
                 var lPrintMode = false;
 			    if (segTestXmlNode != null)
 			        lPrintMode = DataTypeFunctions.gbCBool(segTestXmlNode.text);
-                rsReturn=DataMethods.grsGetDBRecordset(oClientInfo,  "*,ctt.TimeDesc", "tdProductionOrderPositionTimes popt INNER JOIN tdComponentTimeTypes ctt ON popt.TimeTypeID=ctt.ComponentTimeTypeID",  "ProductionOrderPosID IN(" + sOrderPosIDFilter + ")",  "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfEDS_DBTable);
+                rsReturn=DataMethods.grsGetDBRecordset(oClientInfo,  "*,ctt.TimeDesc", "tdProductionOrderPositionTimes popt INNER JOIN tdComponentTimeTypes ctt ON popt.TimeTypeID=ctt.ComponentTimeTypeID",  "ProductionOrderPosID IN(" + sOrderPosIDFilter + ")",  "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (rsReturn.EOF)
                 {
                     if (!lPrintMode)

@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
             // Paging
             rsDBData = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageLength, sFields, sTables,
                                                          sClause, sGroupBy, sSortFilter,
-                                                         dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfEDS_DBTable);
+                                                         dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 		    while (!rsDBData.EOF)
 			{
 				if (rsDBData.get_Item("HiddenProductionOrderID").sValue.bIsNotNullOrEmpty())
@@ -161,7 +161,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 			// Clause für die SQL-Abfrage zusammensetzen
 			if (sClause.bIsNotNullOrEmpty()) sClause = " WHERE " + sClause;
             sTables = " (select po.ProductionOrderID from " + sTables + sClause + " GROUP BY " + sGroupBy + ") as Sub";
-			lCount = DataMethods.glGetDBCount(oClientInfo, sTables, "", "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfEDS_DBTable);
+			lCount = DataMethods.glGetDBCount(oClientInfo, sTables, "", "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 		    // # of pages in Recordset
             if(lCount > 0)

@@ -92,7 +92,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
                                               "tdWorkcenters",
                                               this.msGetClause(oClientInfo, sParams),
                                               "*",
-                                              Sys.Data.PublicEnums.wfEnumDataSources.wfSourceHistory);
+                                              Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lCount > 0)
             {

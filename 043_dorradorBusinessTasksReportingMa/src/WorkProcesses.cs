@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
                                               "tdWorkProcesses LEFT OUTER JOIN tdWorkcenters ON tdWorkProcesses.WorkcenterID = tdWorkcenters.WorkCenterID",
                                               this.msGetClause(oClientInfo, sParams),
                                               "*",
-                                              Sys.Data.PublicEnums.wfEnumDataSources.wfSourceHistory);
+                                              Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lCount > 0)
             {

@@ -76,10 +76,10 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			}
 
 			//Nummernformat holen
-			sNumberFormat = DataMethods.gsGetDBValue(oClientInfo, "NumberFormat", "tdCoupons", "CouponID=" + lCouponID, "", PublicEnums.wfEnumDataSources.DataBase);
+			sNumberFormat = DataMethods.gsGetDBValue(oClientInfo, "NumberFormat", "tdCoupons", "CouponID=" + lCouponID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			//Variable Anfangsnummer holen
-			lStartNumber = DataMethods.glGetDBValue(oClientInfo, "StartNumber", "tdCoupons", "CouponID=" + lCouponID, 0, PublicEnums.wfEnumDataSources.DataBase);
+			lStartNumber = DataMethods.glGetDBValue(oClientInfo, "StartNumber", "tdCoupons", "CouponID=" + lCouponID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			//Maske der nummer ermitteln
 			for (lLen = 20; lLen >= 1; lLen += -1)
@@ -238,7 +238,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 		{
 			// Returns 0 when no row has this number; callers treat 0 as "code unknown / still
 			// free".
-			int lID = DataMethods.glGetDBValue(oClientInfo, "NumberID", "tdCouponNumbers", "CouponNumber=" + DataTools.gsStr2Sql(sNumber), 0, PublicEnums.wfEnumDataSources.DataBase);
+			int lID = DataMethods.glGetDBValue(oClientInfo, "NumberID", "tdCouponNumbers", "CouponNumber=" + DataTools.gsStr2Sql(sNumber), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			return lID;
 		}
 
@@ -247,7 +247,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 		/// </summary>
 		public static string gsGetNumber(ClientInfo oClientInfo, int lNumberID)
 		{
-			string sNumber = DataMethods.gsGetDBValue(oClientInfo, "CouponNumber", "tdCouponNumbers", "NumberID=" + lNumberID, "", PublicEnums.wfEnumDataSources.DataBase);
+			string sNumber = DataMethods.gsGetDBValue(oClientInfo, "CouponNumber", "tdCouponNumbers", "NumberID=" + lNumberID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			return sNumber;
 		}
 
@@ -289,31 +289,31 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 					if (lAddressID == 0) return false;
 
 					string sCouponNumber = DataMethods.gsGetDBValue(oClientInfo, "CouponNumber", "tdCouponNumbers",
-						  "NumberID=" + lCouponNumberID, "", PublicEnums.wfEnumDataSources.DataBase);
+						  "NumberID=" + lCouponNumberID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					// Redemptions are searched by the code text, not by NumberID, because
 					// glSetCouponUsed stores each redemption of a multi-use code as its own copied
 					// row with the same number.
 					return DataMethods.gbDBExists(oClientInfo, "NumberID", "tdCouponNumbers",
-						"CouponUsed=-1 AND AddressID=" + lAddressID + " AND CouponNumber=" + DataTools.gsStr2Sql(sCouponNumber), PublicEnums.wfEnumDataSources.DataBase);
+						"CouponUsed=-1 AND AddressID=" + lAddressID + " AND CouponNumber=" + DataTools.gsStr2Sql(sCouponNumber), PublicEnums.wfEnumDataSources.wfDataSourceData);
 				}
 				else if (lMultiUse == 3)
 				{
 					//Menge erfassen und abziehen -- mehrfach erlaubt
-					decimal cAdded = DataMethods.gcGetDBValue(oClientInfo, "SumAddedValue", "tdCouponNumbers", "NumberID=" + lCouponNumberID, 0, PublicEnums.wfEnumDataSources.DataBase);
-					decimal cUsed = DataMethods.gcGetDBValue(oClientInfo, "SumUsedValue", "tdCouponNumbers", "NumberID=" + lCouponNumberID, 0, PublicEnums.wfEnumDataSources.DataBase);
+					decimal cAdded = DataMethods.gcGetDBValue(oClientInfo, "SumAddedValue", "tdCouponNumbers", "NumberID=" + lCouponNumberID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+					decimal cUsed = DataMethods.gcGetDBValue(oClientInfo, "SumUsedValue", "tdCouponNumbers", "NumberID=" + lCouponNumberID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					//Noch nicht aufgeladen und eingelöst = frei
 					if (cAdded == 0 && cUsed == 0) return false;
 
 					//Noch Mengen offen = geht
-					decimal cCurrent = DataMethods.gcGetDBValue(oClientInfo, "SumCurrentValue", "tdCouponNumbers", "NumberID=" + lCouponNumberID, 0, PublicEnums.wfEnumDataSources.DataBase);
+					decimal cCurrent = DataMethods.gcGetDBValue(oClientInfo, "SumCurrentValue", "tdCouponNumbers", "NumberID=" + lCouponNumberID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					// A code is used up once the remaining value reaches zero or goes negative.
 					return (cCurrent <= 0);
 				}
 			}
 			//altes Verfahren für Kompatibilität
-			return DataMethods.gbGetDBValue(oClientInfo, "CouponUsed", "tdCouponNumbers", "NumberID=" + lCouponNumberID, false, PublicEnums.wfEnumDataSources.DataBase);
+			return DataMethods.gbGetDBValue(oClientInfo, "CouponUsed", "tdCouponNumbers", "NumberID=" + lCouponNumberID, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 
 		/// <summary>
@@ -321,7 +321,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 		/// </summary>
 		public static int glGetCouponID(ClientInfo oClientInfo, int lCouponNumberID)
 		{
-			return DataMethods.glGetDBValue(oClientInfo, "CouponID", "tdCouponNumbers", "NumberID=" + lCouponNumberID, 0, PublicEnums.wfEnumDataSources.DataBase);
+			return DataMethods.glGetDBValue(oClientInfo, "CouponID", "tdCouponNumbers", "NumberID=" + lCouponNumberID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 
 		/// <summary>
@@ -329,7 +329,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 		/// </summary>
 		public static int glGetMultiUse(ClientInfo oClientInfo, int lCouponID)
 		{
-			return DataMethods.glGetDBValue(oClientInfo, "MultiUse", "tdCoupons", "CouponID=" + lCouponID, 0, PublicEnums.wfEnumDataSources.DataBase);
+			return DataMethods.glGetDBValue(oClientInfo, "MultiUse", "tdCoupons", "CouponID=" + lCouponID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 
 		/// <summary>
@@ -337,7 +337,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 		/// </summary>
 		public static int glGetProductID(ClientInfo oClientInfo, int lCouponID)
 		{
-			return DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdCoupons", "CouponID=" + lCouponID, 0, PublicEnums.wfEnumDataSources.DataBase);
+			return DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdCoupons", "CouponID=" + lCouponID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 
 		/// <summary>
@@ -358,7 +358,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 		/// <param name="lNumberID">ID der Einzelnummer</param>
 		public static bool gbCouponExpired(ClientInfo oClientInfo, int lCouponID, int lNumberID)
 		{
-			Recordset rsCoupon = DataMethods.grsGetDBRecordset(oClientInfo, "InActive,ValidFrom,ValidTo,ValidDays", "tdCoupons", "CouponID=" + lCouponID, "", "", PublicEnums.wfEnumDataSources.DataBase);
+			Recordset rsCoupon = DataMethods.grsGetDBRecordset(oClientInfo, "InActive,ValidFrom,ValidTo,ValidDays", "tdCoupons", "CouponID=" + lCouponID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// A missing coupon set is treated as expired.
 			if (rsCoupon.EOF) return true;
@@ -379,7 +379,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			if (rsCoupon["ValidDays"].lValue > 0 && lNumberID > 0)
 			{
 				DateTime dtCreation = DataMethods.gdtGetDBValue(oClientInfo, "CreationDate", "tdCouponNumbers",
-					"NumberID=" + lNumberID, new DateTime(0), PublicEnums.wfEnumDataSources.DataBase).Date;
+					"NumberID=" + lNumberID, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData).Date;
 
 				if (DataTypeFunctions.gbDate(dtCreation))
 				{
@@ -397,7 +397,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 		public static bool gbCouponIsPreSold(ClientInfo oClientInfo, int lCouponNumberID)
 		{
 			return DataMethods.gbGetDBValue(oClientInfo, "c.IsPreSold", "tdCoupons c INNER JOIN tdCouponNumbers cn ON c.CouponID=cn.CouponID"
-				, "cn.NumberID=" + lCouponNumberID, false, PublicEnums.wfEnumDataSources.DataBase);
+				, "cn.NumberID=" + lCouponNumberID, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 
 		/// <summary>
@@ -417,7 +417,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			if (lMultiUse == 1 || lMultiUse == 2)
 			{
                 string sCouponNumberAux = DataMethods.gsGetDBValue(oClientInfo, "CouponNumber", "tdCouponNumbers",
-                      "NumberID=" + lCouponNumberID, "", PublicEnums.wfEnumDataSources.DataBase);
+                      "NumberID=" + lCouponNumberID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 lCouponNumberID = RecordID.glGetNextRecordID(oClientInfo, "tdCouponNumbers");
 
@@ -511,7 +511,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			if (lCouponID == 0) return true;
 
 			decimal cMinPosSum;
-			Recordset rsCoupon = DataMethods.grsGetDBRecordset(oClientInfo, "MinPosSum,CurrUnit,PriceType,CalcMode", "tdCoupons", "CouponID=" + lCouponID, "", "", PublicEnums.wfEnumDataSources.DataBase);
+			Recordset rsCoupon = DataMethods.grsGetDBRecordset(oClientInfo, "MinPosSum,CurrUnit,PriceType,CalcMode", "tdCoupons", "CouponID=" + lCouponID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (rsCoupon.EOF) return true;
 
@@ -577,7 +577,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			int lCouponID = glGetCouponID(oClientInfo, lCouponNumberID);
 			if (lCouponID == 0) return 0;
 
-			Recordset rsCoupon = DataMethods.grsGetDBRecordset(oClientInfo, "CouponValue,CurrUnit,PriceType,CalcMode,MinPosSum,MultiUse", "tdCoupons", "CouponID=" + lCouponID, "", "", PublicEnums.wfEnumDataSources.DataBase);
+			Recordset rsCoupon = DataMethods.grsGetDBRecordset(oClientInfo, "CouponValue,CurrUnit,PriceType,CalcMode,MinPosSum,MultiUse", "tdCoupons", "CouponID=" + lCouponID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (rsCoupon.EOF) return 0;
 
@@ -657,7 +657,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			if (lCouponID == 0) return 0;
 
 			decimal cCouponPrice;
-			Recordset rsCoupon = DataMethods.grsGetDBRecordset(oClientInfo, "CouponValue,CurrUnit,PriceType,CalcMode,MultiUse", "tdCoupons", "CouponID=" + lCouponID, "", "", PublicEnums.wfEnumDataSources.DataBase);
+			Recordset rsCoupon = DataMethods.grsGetDBRecordset(oClientInfo, "CouponValue,CurrUnit,PriceType,CalcMode,MultiUse", "tdCoupons", "CouponID=" + lCouponID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (rsCoupon.EOF) return 0;
 
@@ -741,7 +741,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			int lCouponID = glGetCouponID(oClientInfo, lCouponNumberID);
 			if (lCouponID == 0) return false;
 
-			Recordset rsCoupon = DataMethods.grsGetDBRecordset(oClientInfo, "CurrUnit,MultiUse", "tdCoupons", "CouponID=" + lCouponID, "", "", PublicEnums.wfEnumDataSources.DataBase);
+			Recordset rsCoupon = DataMethods.grsGetDBRecordset(oClientInfo, "CurrUnit,MultiUse", "tdCoupons", "CouponID=" + lCouponID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (rsCoupon.EOF) return false;
 

@@ -32,7 +32,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
             oParams.AddParam("SourceType", lSourceType);
             oParams.AddParam("SourceReference", lSourceReference);
             sClause = "NumberID=@NumberID AND SourceType=@SourceType AND SourceReference=@SourceReference";
-            int lPosID = DataMethods.glGetDBValuePQ(oClientInfo, "PosID", sTableDetails, sClause, oParams, 0, PublicEnums.wfEnumDataSources.ADSmartCache);
+            int lPosID = DataMethods.glGetDBValuePQ(oClientInfo, "PosID", sTableDetails, sClause, oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Zero on both sides means the booking is withdrawn, which is how deleted orders and
             // deleted positions remove their rows.
@@ -88,8 +88,8 @@ namespace dorrador.BusinessTasks.Sales.Coupons
             oParams.AddParam("NumberID", lCouponNumberID);
             sClause = "NumberID=@NumberID";
             decimal
-                cAddedValue = DataMethods.gcGetDBValuePQ(oClientInfo, "SUM(AddedValueInternal)", sTableDetails, sClause, oParams, 0, PublicEnums.wfEnumDataSources.ADSmartCache),
-                cUsedValue = DataMethods.gcGetDBValuePQ(oClientInfo, "SUM(UsedValueInternal)", sTableDetails, sClause, oParams, 0, PublicEnums.wfEnumDataSources.ADSmartCache),
+                cAddedValue = DataMethods.gcGetDBValuePQ(oClientInfo, "SUM(AddedValueInternal)", sTableDetails, sClause, oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceData),
+                cUsedValue = DataMethods.gcGetDBValuePQ(oClientInfo, "SUM(UsedValueInternal)", sTableDetails, sClause, oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceData),
                 cCurrentValue = cAddedValue - cUsedValue;
             string sCurrUnit = Currencies.gsCurrUnitInternal(oClientInfo);
             int lCouponID = CouponMethods.glGetCouponID(oClientInfo, lCouponNumberID);
@@ -137,8 +137,8 @@ namespace dorrador.BusinessTasks.Sales.Coupons
                 oParams.AddParam("ExcludeSalesPosID", lExcludeSalesPos);
             }
             decimal
-                cAddedValue = DataMethods.gcGetDBValuePQ(oClientInfo, "SUM(AddedValueInternal)", sTableDetails, sClause, oParams, 0, PublicEnums.wfEnumDataSources.ADSmartCache),
-                cUsedValue = DataMethods.gcGetDBValuePQ(oClientInfo, "SUM(UsedValueInternal)", sTableDetails, sClause, oParams, 0, PublicEnums.wfEnumDataSources.ADSmartCache),
+                cAddedValue = DataMethods.gcGetDBValuePQ(oClientInfo, "SUM(AddedValueInternal)", sTableDetails, sClause, oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceData),
+                cUsedValue = DataMethods.gcGetDBValuePQ(oClientInfo, "SUM(UsedValueInternal)", sTableDetails, sClause, oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceData),
                 cCurrentValue = cAddedValue - cUsedValue;
 
             // Summe der in Warenkörben eingelösten Gutscheinbeträge bestimmen (nicht neu berechnen!)

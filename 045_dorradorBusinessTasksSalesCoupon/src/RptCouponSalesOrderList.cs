@@ -15,7 +15,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 	{
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			int lRecords = DataMethods.glGetDBCount(oClientInfo, this.msGetTables(oClientInfo, sParams), this.msGetClause(oClientInfo, sParams), "*", PublicEnums.wfEnumDataSources.wfDataSourceFastCount);
+			int lRecords = DataMethods.glGetDBCount(oClientInfo, this.msGetTables(oClientInfo, sParams), this.msGetClause(oClientInfo, sParams), "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lRecords > 0)
 			{
 				int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfSettingsPageSizeRecordlist);
@@ -55,7 +55,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			sFields = sFields + " else  so.OrderSumGross";
 			sFields = sFields + " end) as SumBrutto ";
 
-			rsBody = DataMethods.grsGetDBRecordset(oClientInfo, sFields, this.msGetTables(oClientInfo, sParams), this.msGetClause(oClientInfo, sParams), "", "", PublicEnums.wfEnumDataSources.wfDataSourceFastCount);
+			rsBody = DataMethods.grsGetDBRecordset(oClientInfo, sFields, this.msGetTables(oClientInfo, sParams), this.msGetClause(oClientInfo, sParams), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// With no row the totals stay at zero, and the sum line below is still written.
 			if (rsBody.RecordCount > 0 )
 			{
@@ -119,7 +119,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			sClause = this.msGetClause(oClientInfo, sParams);
 			// Sorting is fixed to the booking date. This report reads no sort parameter.
 			sOrder = " so.BookingDate";
-			Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, PublicEnums.wfEnumDataSources.wfDataSourceFastCount);
+			Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			return rsBody;
 		}
 		/// <summary>

@@ -63,7 +63,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
             string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
             if (sOrder != null && !System.Text.RegularExpressions.Regex.IsMatch(sOrder, @"^[A-Za-z0-9_., ]*$"))
                 sOrder = "";
-            Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, PublicEnums.wfEnumDataSources.wfDataSourceFastCount);
+            Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, PublicEnums.wfEnumDataSources.wfDataSourceData);
             return rsBody;
 
         }
@@ -80,7 +80,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lRecords = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", PublicEnums.wfEnumDataSources.wfDataSourceFastCount);
+            int lRecords = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lRecords > 0)
             {
                 int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfSettingsPageSizeRecordlist);

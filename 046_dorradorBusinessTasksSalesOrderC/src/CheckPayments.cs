@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
 			oRs = DataMethods.grsGetDBRecordset(oClientInfo,  "oidm.CustomerID", "tdSalesOrderPosCommissions com " + 
 					" INNER JOIN tdSalesOrders s ON com.OrderID=s.OrderID " + 
 					" INNER JOIN tdOpenItemsDebtMain oidm ON oidm.CustomerID= CASE ISNULL(s.InvoiceTO,0) WHEN 0 THEN s.CustomerID ELSE s.InvoiceTo END " + 
-					" INNER JOIN tdOpenItemsDebtSub oids ON oids.OpenItemID=oidm.OpenItemID " , sWhereClause, "oidm.CustomerID", "oidm.CustomerID", wfEnumDataSources.wfSys);
+					" INNER JOIN tdOpenItemsDebtSub oids ON oids.OpenItemID=oidm.OpenItemID " , sWhereClause, "oidm.CustomerID", "oidm.CustomerID", wfEnumDataSources.wfDataSourceData);
 			while (!(oRs.EOF))
 			{
 				// bFirst is false until the first ID is written, so the list is joined with ";"
@@ -115,7 +115,7 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
 					break;
 			}
 			if (sError.bIsNotNullOrEmpty())
-				oClientInfo.oErrors.bAdd(00, Dictionary.gsTranslate(oClientInfo, sError), "", wfEnumErrorTypes.wfInternError);
+				oClientInfo.oErrors.bAdd(00, Dictionary.gsTranslate(oClientInfo, sError), "", wfEnumErrorTypes.wfErrorTypeError);
 
 			return bOpenServerProcess;
 		}
@@ -162,7 +162,7 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
 					// rows already updated for this customer stay written.
 					if (!(DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrderPosCommissions", "CustomerPaymentRate=" + Str(oRs.get_Fields("PaidValue").cValue), "CommissionID=" + oRs.get_Fields("CommissionID").lValue.ToString()) > 0))
 					{
-						oClientInfo.oErrors.bAdd(00, Dictionary.gsTranslate(oClientInfo, "Es konnten nicht alle offenen Posten übertragen werden."), "", wfEnumErrorTypes.wfInternError);
+						oClientInfo.oErrors.bAdd(00, Dictionary.gsTranslate(oClientInfo, "Es konnten nicht alle offenen Posten übertragen werden."), "", wfEnumErrorTypes.wfErrorTypeError);
 						return false;
 					}
 					oRs.MoveNext();
@@ -193,7 +193,7 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
 						string sDocNo = oOi.selectSingleNode(("Number")).text;
 						// An invoice number with no matching order for this customer is skipped.
 						// Here only the ordering customer is matched, not InvoiceTo.
-						int lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrders", "OrderNumber=" + sDocNo.gs2Sql() + " AND CustomerID=" + glCInt(sItemID).ToString(), 0, wfEnumDataSources.wfSys);
+						int lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrders", "OrderNumber=" + sDocNo.gs2Sql() + " AND CustomerID=" + glCInt(sItemID).ToString(), 0, wfEnumDataSources.wfDataSourceData);
 						if (lOrderID > 0)
 						{
 							// Every commission line of the order gets the rate, and a later open

@@ -33,7 +33,7 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
 			// a key that is already present, and the empty catch ignores that duplicate.
 			if ((sPublisher == "SalesOrder" & sEventName == "Save"))
 			{
-				Recordset oRsRep = DataMethods.grsGetDBRecordset(oClientInfo, "Representative", "tdSalesOrderPosCommissions", "OrderID=" + oSalesOrder.lOrderID.ToString(), "Representative", "", wfEnumDataSources.wfSys);
+				Recordset oRsRep = DataMethods.grsGetDBRecordset(oClientInfo, "Representative", "tdSalesOrderPosCommissions", "OrderID=" + oSalesOrder.lOrderID.ToString(), "Representative", "", wfEnumDataSources.wfDataSourceData);
 				while (!(oRsRep.EOF))
 				{
 					try
@@ -74,12 +74,12 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
 			{
 				if (sEventName == "Save" | sEventName == "Delete")
 				{
-					lCommissionType = DataMethods.glGetDBValue(oClientInfo, "CommissionType", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType", 0).ToString(), 0, wfEnumDataSources.wfSys);
+					lCommissionType = DataMethods.glGetDBValue(oClientInfo, "CommissionType", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType", 0).ToString(), 0, wfEnumDataSources.wfDataSourceData);
 					// Order types with commission type 0 carry no commission, so the cached
 					// representatives from an earlier order stay in place.
 					if (lCommissionType == 0)
 						return;
-					oRsRep = DataMethods.grsGetDBRecordset(oClientInfo, "Representative", "tdSalesOrderPosCommissions", "OrderID=" + oSalesOrder.lOrderID.ToString(), "Representative", "", wfEnumDataSources.wfSys);
+					oRsRep = DataMethods.grsGetDBRecordset(oClientInfo, "Representative", "tdSalesOrderPosCommissions", "OrderID=" + oSalesOrder.lOrderID.ToString(), "Representative", "", wfEnumDataSources.wfDataSourceData);
 					while (!(oRsRep.EOF))
 					{
 						mcolObjectsAffected.Add(oRsRep.get_Item(0).lValue, "R_" + oRsRep.get_Item(0).sValue, -1, -1);

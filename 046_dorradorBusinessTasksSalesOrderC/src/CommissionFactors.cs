@@ -27,12 +27,12 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
 			DateTime dtToday = default(DateTime);
 
 			if (sCommissionGroup.bIsNullOrEmpty())
-				sCommissionGroup = DataMethods.gsGetDBValue(oClientInfo, "CommissionGroup", "tdRepresentatives", "RepresentativeID=" + lRepresentative.ToString(), "", wfEnumDataSources.wfSys);
+				sCommissionGroup = DataMethods.gsGetDBValue(oClientInfo, "CommissionGroup", "tdRepresentatives", "RepresentativeID=" + lRepresentative.ToString(), "", wfEnumDataSources.wfDataSourceData);
 			// A representative with no commission group, or a group with calc type 0, is left
 			// unchanged and still counts as success.
 			if (sCommissionGroup.bIsNullOrEmpty())
 				return true;
-			lCalctype = DataMethods.glGetDBValue(oClientInfo, "CommissionFactorCalcType", "tdCommissionGroups", "CommissionGroupName=" + DataTools.gsStr2Sql(sCommissionGroup), 0, wfEnumDataSources.wfSys);
+			lCalctype = DataMethods.glGetDBValue(oClientInfo, "CommissionFactorCalcType", "tdCommissionGroups", "CommissionGroupName=" + DataTools.gsStr2Sql(sCommissionGroup), 0, wfEnumDataSources.wfDataSourceData);
 			if (lCalctype == 0)
 				return true;
 			dtToday = oClientInfo.oClientProperties.dtBookingDate;
@@ -123,7 +123,7 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
             // The sort is placed inside the where string so that the first row is the largest tier
             // at or below the turnover. When no tier qualifies, the factor becomes 0.
             cNew = DataMethods.gcGetDBValue(oClientInfo, "CommissionFactor", "tdCommissionFactors", "CommissionGroup=" + DataTools.gsStr2Sql(sCommissionGroup) +
-                                                                     " AND Turnover<=" + Str(cTurnover) + " ORDER BY Turnover DESC", 0, wfEnumDataSources.wfSys);
+                                                                     " AND Turnover<=" + Str(cTurnover) + " ORDER BY Turnover DESC", 0, wfEnumDataSources.wfDataSourceData);
             DataMethods2.glDBUpdate(oClientInfo, "tdRepresentatives", "CommissionFactor=" + Str(cNew), "RepresentativeID=" + lRepresentative.ToString());
 
             return true;
@@ -132,7 +132,7 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
         public static bool gbRecalcCommissionFactorGroup(ClientInfo oClientInfo, string sCommissionGroup)
         {
             Recordset oRsRep = null;
-            oRsRep = DataMethods.grsGetDBRecordset(oClientInfo, "RepresentativeID", "tdRepresentatives", "CommissionGroup=" + DataTools.gsStr2Sql(sCommissionGroup), "", "", wfEnumDataSources.wfSys);
+            oRsRep = DataMethods.grsGetDBRecordset(oClientInfo, "RepresentativeID", "tdRepresentatives", "CommissionGroup=" + DataTools.gsStr2Sql(sCommissionGroup), "", "", wfEnumDataSources.wfDataSourceData);
             while (!(oRsRep.EOF))
             {
                 gbRecalcCommissionFactor(oClientInfo, oRsRep.get_Item(0).lValue, sCommissionGroup);

@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
             Recordset rs = grsGetSalesOrderCommissions(oClientInfo, sXmlValues, true, PublicEnums.wfEnumSalesOrderCommSelectState.wfSOCSelectStatePayable);
             if (rs.Fields[0].lValue <= 0)
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Es sind keine Provisionen zur Buchung vorhanden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.enErrorWarning);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Es sind keine Provisionen zur Buchung vorhanden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning);
                 return 0;
             }
             // Drop the count recordset; the same variable is reused below for the full selection.
@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
             if (lRet1 <= 0)
             {
                 oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Der Stapel konnte nicht erzeugt werden."),
-                                         "wfSalesOrderComm11.PaymentBatch:gbCreatePaymentBatch", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.enErrorDevelop);
+                                         "wfSalesOrderComm11.PaymentBatch:gbCreatePaymentBatch", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeDebug);
                 return 0;
             }
 
@@ -193,7 +193,7 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
                     {
                         CommissionFactors.gbRecalcCommissionFactor(oClientInfo, iRepID, "");
                         cFactor = DataMethods.gcGetDBValue(oClientInfo, "CommissionFactor", "tdRepresentatives",
-                                                                     "RepresentativeID=" + iRepID, 0m, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.enDSCachedCentralDB);
+                                                                     "RepresentativeID=" + iRepID, 0m, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         oClientInfo.oSessionCache.gbSetValue("SalesOrderComm", "PaymentBatch", "R_" + iRepID, cFactor);
                     }
                     else cFactor = Convert.ToDecimal(oClientInfo.oSessionCache.gvntGetValue("SalesOrderComm", "PaymentBatch", "R_" + iRepID, 0));

@@ -95,7 +95,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
 
                 if (response.IsSuccessful)
                 {
-                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Verbindung hergestellt", null, lShopID, wfEnumEventLogEntryTypes.Debug);
+                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Verbindung hergestellt", null, lShopID, wfEnumEventLogEntryTypes.Error);
                     // Callers treat the literal "OK" as success. Every other return value is an
                     // error text.
                     return "OK";
@@ -225,7 +225,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
                 // stays empty and the method returns an empty string.
                 if (!response11.IsSuccessful)
                 {
-                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler beim Abfragen des Tokens.", null, lShopID, wfEnumEventLogEntryTypes.Debug);
+                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler beim Abfragen des Tokens.", null, lShopID, wfEnumEventLogEntryTypes.Error);
 
                 }
                 else
@@ -278,7 +278,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
                 // Katalogdaten ermitteln
                 Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, "CatalogName, CatalogDesc, CatalogTree", "tdProductCatalogs",
                     "CatalogID=" + lCatalogID, "", "",
-                    PublicEnums.wfEnumDataSources.Slave);
+                    PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (oRs.EOF)
                     throw new Exception("Fehler beim Lesen der Katalogdaten aus der Datenbank.");
@@ -656,7 +656,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
         {
             Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAddresses",
                         "AddressID=" + lAddressID, "", "",
-                        PublicEnums.wfEnumDataSources.Slave);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             //vergleichen ob Adresse noch identisch ist
             if (!oRs.EOF)
@@ -737,7 +737,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
                 return false;
             }
 
-            ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Es wurden keine Bestellungen gefunden.", null, lShopID, wfEnumEventLogEntryTypes.Debug);
+            ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Es wurden keine Bestellungen gefunden.", null, lShopID, wfEnumEventLogEntryTypes.Error);
             return true;
         }
 
@@ -830,7 +830,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
             Recordset rsConnectorOrder = DataMethods.grsGetDBRecordset(oClientInfo, "ShopOrderNumber, ConnectorOrderID, OrderState, ShopPaymentMethod",
                                                                         "tdSCOrders",
                                                                         "ShopOrderID = " + lShopOrderID + " AND ShopID = " + lShopID,
-                                                                        "", "", PublicEnums.wfEnumDataSources.Slave);
+                                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // If no connector order row matches, the ID stays 0. The later bLoad(0) then fails and
             // the method returns false after the shop status was already sent.
             if (!rsConnectorOrder.EOF)

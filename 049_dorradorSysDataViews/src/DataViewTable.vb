@@ -22,7 +22,7 @@ Public Class DataViewTable
 
 		moClientInfo = oClientInfo
 
-		oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsDataViewTables", "DataViewName=" & DataTools.gsStr2Sql(sDataViewName), "", "", PublicEnums.wfEnumDataSources.wfDataSourceStandard)
+		oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsDataViewTables", "DataViewName=" & DataTools.gsStr2Sql(sDataViewName), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 		' Unknown name: the event is logged, fields keep their previous values, and the function
 		' ends without Return, so it yields False.
 		If oRs.EOF Then
@@ -61,7 +61,7 @@ Public Class DataViewTable
 				' An empty cached value counts as a miss, so an entity with an empty name is
 				' queried again on every read.
 				If sEntityName = "" Then
-					sEntityName = DataMethods.gsGetDBValue(moClientInfo, "EntityName", "tsEntities", "EntityID=" & CStr(Me.lEntityID), "", PublicEnums.wfEnumDataSources.wfDataSourceStandard)
+					sEntityName = DataMethods.gsGetDBValue(moClientInfo, "EntityName", "tsEntities", "EntityID=" & CStr(Me.lEntityID), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 					moClientInfo.oSessionCache.gbSetValue("Entity", "EntityName", CStr(Me.lEntityID), sEntityName)
 				End If
 			End If

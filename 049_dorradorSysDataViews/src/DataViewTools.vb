@@ -17,11 +17,11 @@ Public Class DataViewTools
         If sCategory <> "" Then sClause &= " AND Category Like " & gsStr2Sql("%" & sCategory & "%")
 
         colReturn = New Tools.Collection
-        rsSource = grsGetDBRecordset(oClientInfo, "*", "tsDataViewFields", sClause, , , wfEnumDataSources.IFW_DataSource_Buffer)
+        rsSource = grsGetDBRecordset(oClientInfo, "*", "tsDataViewFields", sClause, , , wfEnumDataSources.wfDataSourceData)
         Do While Not rsSource.EOF
             If gbCheckDBEditions(oClientInfo, rsSource.Fields("Edition").sValue) Then
                 If Left(LCase(rsSource.Fields("FieldName").sValue), 14) = "userattributes" Or Right(LCase(rsSource.Fields("FieldName").sValue), 14) = "userattributes" Then
-                    rsAttributes = grsGetDBRecordset(oClientInfo, "a.AttributeName,a.AttributeDesc", "tdAttributes a INNER JOIN tdAttributeTargets at ON a.AttributeName=at.AttributeName", "at.AttributeEntity=" & rsSource.Fields("FieldEntityID").sValue, , , wfEnumDataSources.IFW_DataSource_Master)
+                    rsAttributes = grsGetDBRecordset(oClientInfo, "a.AttributeName,a.AttributeDesc", "tdAttributes a INNER JOIN tdAttributeTargets at ON a.AttributeName=at.AttributeName", "at.AttributeEntity=" & rsSource.Fields("FieldEntityID").sValue, , , wfEnumDataSources.wfDataSourceData)
                     Do While Not rsAttributes.EOF
                         objField = New Tools.DynamicObject
                         objField.Prop("FieldName") = rsSource.Fields("FieldName").sValue & "_" & rsAttributes.Fields("AttributeName").sValue
@@ -40,7 +40,7 @@ Public Class DataViewTools
             rsSource.MoveNext()
         Loop
         rsSource.Close()
-        rsSource = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewFields", "DataViewName=" & gsStr2Sql(sDataViewName), , , wfEnumDataSources.IFW_DataSource_Master)
+        rsSource = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewFields", "DataViewName=" & gsStr2Sql(sDataViewName), , , wfEnumDataSources.wfDataSourceData)
         Do While Not rsSource.EOF
             objField = New Tools.DynamicObject
             objField.Prop("FieldName") = "UserDVField_" & rsSource.Fields("FieldName").sValue
@@ -62,11 +62,11 @@ Public Class DataViewTools
 
         colReturn = New Tools.Collection
 
-        rsSource = grsGetDBRecordset(oClientInfo, "*", "tsDataViewFields", sClause, , "DataViewName,FieldDesc", wfEnumDataSources.IFW_DataSource_Buffer)
+        rsSource = grsGetDBRecordset(oClientInfo, "*", "tsDataViewFields", sClause, , "DataViewName,FieldDesc", wfEnumDataSources.wfDataSourceData)
         Do While Not rsSource.EOF
             If gbCheckDBEditions(oClientInfo, rsSource.Fields("Edition").sValue) Then
                 If Left(LCase(rsSource.Fields("FieldName").sValue), 14) = "userattributes" Or Right(LCase(rsSource.Fields("FieldName").sValue), 14) = "userattributes" Then
-                    rsAttributes = grsGetDBRecordset(oClientInfo, "a.AttributeName,a.AttributeDesc", "tdAttributes a INNER JOIN tdAttributeTargets at ON a.AttributeName=at.AttributeName", "at.AttributeEntity=" & rsSource.Fields("FieldEntityID").sValue, , , wfEnumDataSources.IFW_DataSource_Master)
+                    rsAttributes = grsGetDBRecordset(oClientInfo, "a.AttributeName,a.AttributeDesc", "tdAttributes a INNER JOIN tdAttributeTargets at ON a.AttributeName=at.AttributeName", "at.AttributeEntity=" & rsSource.Fields("FieldEntityID").sValue, , , wfEnumDataSources.wfDataSourceData)
                     Do While Not rsAttributes.EOF
                         objField = New Tools.DynamicObject
                         objField.Prop("DataViewName") = rsSource.Fields("DataViewName").sValue
@@ -87,7 +87,7 @@ Public Class DataViewTools
             rsSource.MoveNext()
         Loop
         rsSource.Close()
-        rsSource = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewFields", "DataViewName IN (" & sDataViewNames & ")", , "DataViewName,FieldDesc", wfEnumDataSources.IFW_DataSource_Master)
+        rsSource = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewFields", "DataViewName IN (" & sDataViewNames & ")", , "DataViewName,FieldDesc", wfEnumDataSources.wfDataSourceData)
         Do While Not rsSource.EOF
             objField = New Tools.DynamicObject
             objField.Prop("DataViewName") = rsSource.Fields("DataViewName").sValue
@@ -109,7 +109,7 @@ Public Class DataViewTools
         Dim rsSource As Recordset
         Dim sClause As String = "UserDataViewID=" & lUserDataViewID & " AND DataViewName=" & gsStr2Sql(sDataViewName)
         Dim sFieldName, sFieldDesc As String
-        rsSource = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewFieldUsage", sClause, , , wfEnumDataSources.IFW_DataSource_Master)
+        rsSource = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewFieldUsage", sClause, , , wfEnumDataSources.wfDataSourceData)
         Do While Not rsSource.EOF
             sFieldName = rsSource.Fields("FieldName").sValue
             Select Case sFieldName
@@ -124,7 +124,7 @@ Public Class DataViewTools
                         sFieldDesc = gsGetDBValue(oClientInfo, "FieldDesc", _
                            "tsUserDataViewFields", _
                            "DataViewName=" & gsStr2Sql(sDataViewName) & " AND " & _
-                             "FieldName=" & gsStr2Sql(Mid(sFieldName, 13)), , wfEnumDataSources.IFW_DataSource_Master)
+                             "FieldName=" & gsStr2Sql(Mid(sFieldName, 13)), , wfEnumDataSources.wfDataSourceData)
                         If sFieldDesc <> "" Then
                             objField = New Tools.DynamicObject
                             objField.Prop("FieldName") = sFieldName
@@ -165,7 +165,7 @@ Public Class DataViewTools
         Dim objField As Tools.DynamicObject
 
         Dim sDataViewName, sDataViewDesc As String
-        rsSource = grsGetDBRecordset(oClientInfo, "DataViewName", "tsUserDataViewTables", "UserDataViewID=" & lUserDataViewID, , , wfEnumDataSources.IFW_DataSource_Master)
+        rsSource = grsGetDBRecordset(oClientInfo, "DataViewName", "tsUserDataViewTables", "UserDataViewID=" & lUserDataViewID, , , wfEnumDataSources.wfDataSourceData)
         Do While Not rsSource.EOF
             sDataViewName = rsSource.Fields("DataViewName").sValue
             sDataViewDesc = oClientInfo.oSessionCache.gsGetValue("Cache", "DataView_DataViewDesc", "DataViewName" & sDataViewName, "<EMPTY>")
@@ -381,7 +381,7 @@ Public Class DataViewTools
         oParams.Prop("Fields") = sReturn
         bRet = gbRaiseAfterEventObject(oClientInfo, "DataViewData", "GetDataViewDBFields", sReturn, oParams, sReturn3)
         If Not bRet Then
-            oClientInfo.oErrors.bAdd(0, sReturn3, , wfEnumErrorTypes.IFW_ErrorType_Message)
+            oClientInfo.oErrors.bAdd(0, sReturn3, , wfEnumErrorTypes.wfErrorTypeError)
             Return sReturn
         Else
             sReturn = oParams.sProp("Fields")
@@ -481,7 +481,7 @@ Public Class DataViewTools
         Dim sBuf As New FastString
         Dim rsTable As Recordset
         sBuf.bAppend("<" & sTable & ">")
-        rsTable = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTable, "UserDataViewID=" & lDataViewID, , , wfEnumDataSources.IFW_DataSource_Master)
+        rsTable = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTable, "UserDataViewID=" & lDataViewID, , , wfEnumDataSources.wfDataSourceData)
         sBuf.bAppend(DataTools.gsRecordset2XmlCData(rsTable))
         sBuf.bAppend("</" & sTable & ">")
         Return sBuf.sString

@@ -54,7 +54,7 @@ Public Class DataView
 
         ' Clearing first means a repeated bInit does not add to the previous view's objects.
         Call bClear()
-        rsDB = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViews", "UserDataViewID=" & lUserDataView, "", "", wfEnumDataSources.wfRtDB)
+        rsDB = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViews", "UserDataViewID=" & lUserDataView, "", "", wfEnumDataSources.wfDataSourceData)
         If rsDB.EOF Then
             Call oClientInfo.LogSysEvent("Unkown UserDataView: " & lUserDataView)
             Exit Function
@@ -66,7 +66,7 @@ Public Class DataView
         rsDB.Close()
 
         '8.7.2018
-        rsDB = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewTables", "UserDataViewID=" & lUserDataView, "", "DataViewName", wfEnumDataSources.wfRtDB)
+        rsDB = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewTables", "UserDataViewID=" & lUserDataView, "", "DataViewName", wfEnumDataSources.wfDataSourceData)
         Do While Not rsDB.EOF
             bExist = False
             ' Collection.Add fails on a duplicate key, so an existing table name is skipped rather
@@ -86,7 +86,7 @@ Public Class DataView
         Loop
         rsDB.Close()
 
-        rsDB = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewReferences", "UserDataViewID=" & lUserDataView, "", "", wfEnumDataSources.wfRtDB)
+        rsDB = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewReferences", "UserDataViewID=" & lUserDataView, "", "", wfEnumDataSources.wfDataSourceData)
 
         Do While Not rsDB.EOF
             bExist = False
@@ -113,7 +113,7 @@ Public Class DataView
         rsDB.Close()
 
         'ÄNDERUNG: 3.6.08 UDV mit Objekt-Parameter
-        rsDB = grsGetDBRecordset(oClientInfo, "UserDataViewClauseID", "tsUserDataViewClauses", "UserDataViewID=" & lUserDataView & " AND ClauseType=0", "", "", wfEnumDataSources.wfRtDB)
+        rsDB = grsGetDBRecordset(oClientInfo, "UserDataViewClauseID", "tsUserDataViewClauses", "UserDataViewID=" & lUserDataView & " AND ClauseType=0", "", "", wfEnumDataSources.wfDataSourceData)
         ' ClauseType 0 clauses are added even if bInitUserClause fails. ClauseType 1 and 2 clauses
         ' below are added only when their init succeeds.
         Do While Not rsDB.EOF
@@ -126,7 +126,7 @@ Public Class DataView
 
         'NEU:  17.7.17
         On Error Resume Next
-        rsDB = grsGetDBRecordset(oClientInfo, "UserDataViewClauseID", "tsUserDataViewClauses", "UserDataViewID=" & lUserDataView & " AND ClauseType IN (1,2)", "", "", wfEnumDataSources.wfRtDB)
+        rsDB = grsGetDBRecordset(oClientInfo, "UserDataViewClauseID", "tsUserDataViewClauses", "UserDataViewID=" & lUserDataView & " AND ClauseType IN (1,2)", "", "", wfEnumDataSources.wfDataSourceData)
         Do While Not rsDB.EOF
             oDataClause = New DataClause
             If oDataClause.bInitVarUserClause(oClientInfo, rsDB.Fields("UserDataViewClauseID").lValue, "") Then
@@ -319,7 +319,7 @@ Public Class DataViewField
             lPos = InStr(-1, UCase(sFieldName), "USERATTRIBUTES", True) + Len("USERATTRIBUTES")
             rsDB = grsGetDBRecordset(oClientInfo, "*", "tsDataViewFields", _
                                     "DataViewName=" & gsStr2Sql(sDataViewName) & _
-                                    " AND FieldName=" & gsStr2Sql(Left(sFieldName, lPos - 1)), "", "", wfEnumDataSources.wfRtSysDB)
+                                    " AND FieldName=" & gsStr2Sql(Left(sFieldName, lPos - 1)), "", "", wfEnumDataSources.wfDataSourceData)
         Else
             ' "USERDVFIELD_" is 12 characters, so Mid(sFieldName, 13) is the name stored in the
             ' customizing tables. This local flag shadows the member field of the same name.
@@ -328,11 +328,11 @@ Public Class DataViewField
                 'Customizing-Dataview-Feld
                 rsDB = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewFields", _
                                         "DataViewName=" & gsStr2Sql(sDataViewName) & _
-                                        " AND FieldName=" & gsStr2Sql(Mid(sFieldName, 13)), "", "", wfEnumDataSources.wfRtDB)
+                                        " AND FieldName=" & gsStr2Sql(Mid(sFieldName, 13)), "", "", wfEnumDataSources.wfDataSourceData)
             Else
                 rsDB = grsGetDBRecordset(oClientInfo, "*", "tsDataViewFields", _
                                         "DataViewName=" & gsStr2Sql(sDataViewName) & _
-                                        " AND FieldName=" & gsStr2Sql(sFieldName), "", "", wfEnumDataSources.wfRtSysDB)
+                                        " AND FieldName=" & gsStr2Sql(sFieldName), "", "", wfEnumDataSources.wfDataSourceData)
             End If
         End If
         ' If the field has no metadata, an event is logged and False is returned, so the field is
@@ -365,7 +365,7 @@ Public Class DataViewField
 
         If bAttribute Then
             Call rsDB.Close()
-            rsDB = grsGetDBRecordset(oClientInfo, "AttributeDesc,AttributeType", "tdAttributes", "AttributeName=" & gsStr2Sql(Mid(sFieldName, lPos + 1)), "", "", wfEnumDataSources.wfRtDB)
+            rsDB = grsGetDBRecordset(oClientInfo, "AttributeDesc,AttributeType", "tdAttributes", "AttributeName=" & gsStr2Sql(Mid(sFieldName, lPos + 1)), "", "", wfEnumDataSources.wfDataSourceData)
             If rsDB.EOF Then
                 Call rsDB.Close()
                 sErr = "Dataview: Illegal User-Attribute " & Mid(sFieldName, 15)
@@ -391,12 +391,12 @@ Public Class DataViewField
             rsDB = grsGetDBRecordset(oClientInfo, "NeededFieldName", "tsUserDataViewFieldRelations", _
                                 "DataViewName=" & gsStr2Sql(sDataViewName) & _
                                 " AND FieldName=" & gsStr2Sql(Mid(sFieldName, 13)), _
-                                "", "", wfEnumDataSources.wfRtDB)
+                                "", "", wfEnumDataSources.wfDataSourceData)
         Else
             rsDB = grsGetDBRecordset(oClientInfo, "NeededFieldName", "tsDataViewFieldRelations", _
                                 "DataViewName=" & gsStr2Sql(sDataViewName) & _
                                 " AND FieldName=" & gsStr2Sql(sFieldName), _
-                                "", "", wfEnumDataSources.wfRtSysDB)
+                                "", "", wfEnumDataSources.wfDataSourceData)
         End If
         ' Feld dem Feldmit den CustomData verknüpft ist
         Do While Not rsDB.EOF
@@ -479,35 +479,35 @@ Public Class DataViewMethods
 
         bSuccess = gbRaiseBeforeEventObject(oClientInfo, "DataViewData", "Common", "", oDataView, sErr)
         If Not bSuccess Then
-            oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.wfErrorMessage, 0)
+            oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.wfErrorTypeError, 0)
             Exit Function
         End If
 
         For Each oTransView In oDataView
             bSuccess = gbRaiseBeforeEventObject(oClientInfo, "DataViewData", oTransView.sDataViewName, "", oDataView, sErr)
             If Not bSuccess Then
-                oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.wfErrorMessage, 0)
+                oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                 Exit Function
             End If
         Next
 
         bSuccess = gbRaiseAfterEventObject(oClientInfo, "DataViewData", "Common", "", oDataView, sErr)
         If Not bSuccess Then
-            oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.wfErrorMessage, 0)
+            oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.wfErrorTypeError, 0)
             Exit Function
         End If
 
         For Each oTransView In oDataView
             bSuccess = gbRaiseAfterEventObject(oClientInfo, "DataViewData", oTransView.sDataViewName, "", oDataView, sErr)
             If Not bSuccess Then
-                oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.wfErrorMessage, 0)
+                oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                 Exit Function
             End If
         Next
 
         bSuccess = gbRaiseAfterEventObject(oClientInfo, "DataViewData", "CommonAll", "", oDataView, sErr)
         If Not bSuccess Then
-            oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.wfErrorMessage, 0)
+            oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.wfErrorTypeError, 0)
             Exit Function
         End If
 
@@ -570,7 +570,7 @@ Public Class DataViewMethods
                                                             & sTransParams2(4) & " = " & gsStr2Sql(sLanguage)
 
                                     End Select
-                                    sTransValue = gsGetDBValue(oClientInfo, sTransParams2(0), sTransParams2(1), sWhereClause, "", wfEnumDataSources.wfRtDB)
+                                    sTransValue = gsGetDBValue(oClientInfo, sTransParams2(0), sTransParams2(1), sWhereClause, "", wfEnumDataSources.wfDataSourceData)
                                     ' Wenn kein Transalted-Value vorhanden, dann wird OriginalWert durchgeschoben
                                     If sTransValue <> "" Then
                                         .Fields(oDataViewField.sNameRecordSet).Value = sTransValue
@@ -630,7 +630,7 @@ Public Class DataViewReference
         rsDB = grsGetDBRecordset(oClientInfo, "*", "tsDataViewReferences", _
                                 "DataViewName=" & gsStr2Sql(sDataViewName) & _
                                 " AND ReferenceViewName=" & gsStr2Sql(sReferenceViewName) _
-                                , "", "", wfEnumDataSources.wfRtSysDB)
+                                , "", "", wfEnumDataSources.wfDataSourceData)
 
         If rsDB.EOF Then
             Call rsDB.Close()

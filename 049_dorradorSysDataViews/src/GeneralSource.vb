@@ -49,7 +49,7 @@ Public Class GeneralSource
         sDBOrder = DataViewTools.gsGetDataViewDBOrder(oClientInfo, oDataView)
 
         'Recordline count
-        lRecordCount = glGetDBCount(oClientInfo, sDBTables, sDBClause, "*", wfEnumDataSources.wfSQLDBDSN)
+        lRecordCount = glGetDBCount(oClientInfo, sDBTables, sDBClause, "*", wfEnumDataSources.wfDataSourceData)
         ' The count covers every matching record, not just one page. It is cached per user data
         ' view ID under "RecordCount".
         oClientInfo.oSessionCache.gbSetValue("DataView", CStr(oDataView.lUserDataViewID), "RecordCount", lRecordCount)
@@ -58,9 +58,9 @@ Public Class GeneralSource
             ' A page below 1 is clamped to 1 and written back onto the view, so the caller sees
             ' the corrected page.
             If oDataView.lPage < 1 Then oDataView.lPage = 1
-            oRs = grsGetDBRecordsetPage(oClientInfo, oDataView.lPage, oDataView.lPageSize, sDBFields, sDBTables, sDBClause, "", sDBOrder, wfEnumDataSources.wfSQLDBDSN)
+            oRs = grsGetDBRecordsetPage(oClientInfo, oDataView.lPage, oDataView.lPageSize, sDBFields, sDBTables, sDBClause, "", sDBOrder, wfEnumDataSources.wfDataSourceData)
         Else
-            oRs = grsGetDBRecordset(oClientInfo, sDBFields, sDBTables, sDBClause, "", sDBOrder, wfEnumDataSources.wfSQLDBDSN)
+            oRs = grsGetDBRecordset(oClientInfo, sDBFields, sDBTables, sDBClause, "", sDBOrder, wfEnumDataSources.wfDataSourceData)
         End If
 
         If gbCheckDBEditions(oClientInfo, "DBG") Then

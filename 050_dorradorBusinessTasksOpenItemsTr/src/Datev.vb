@@ -96,7 +96,7 @@ Public Class FMSTransfer
         oTransfer = oAccInterface.goInitTransfer(oClientInfo, oClientInfo.oClientProperties.lDivisionNr)
 
         'Buchungsperiode der ersten Sitzung
-        lDate = DataMethods.glGetDBValue(oClientInfo, "BookingPeriod", "tdBookingSessions", "SessionID=" & DataTypeFunctions.glCInt(sItemArray(0)), , PublicEnums.wfEnumDataSources.wfDBDataSourceTypeERP)
+        lDate = DataMethods.glGetDBValue(oClientInfo, "BookingPeriod", "tdBookingSessions", "SessionID=" & DataTypeFunctions.glCInt(sItemArray(0)), , PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         oProperties.Prop("TransferType") = PublicEnums.wfEnumTransferAccountingTransferType.wfTransferAccountingTransferTypeRec
         oProperties.Prop("BatchID") = 0
@@ -166,7 +166,7 @@ Public Class FMSTransfer
 
         ' Only positions not yet in a batch are read, in PosID order.
         rs = DataMethods.grsGetDBRecordset(oClientInfo, "PosID", "tdBookingSessionPos", _
-            "SessionID=" & lSessionID & " AND (DatevBatchID=0 OR DatevBatchID IS NULL)", "", "PosID", PublicEnums.wfEnumDataSources.wfDBDataSourceTypeERP)
+            "SessionID=" & lSessionID & " AND (DatevBatchID=0 OR DatevBatchID IS NULL)", "", "PosID", PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rs.EOF
 
             bSuccess = mbTransferSessionPos(oClientInfo, oTransfer, rs.Item("PosID").lValue, lBatchID)
@@ -408,7 +408,7 @@ Public Class FMSTransfer
 
                         oClientInfo.oErrors.bAdd(0, _
                             StringFunctions.Replace(Dictionary.gsTranslate(oClientInfo, "Die Steuercodetransformation für Schlüssel '$1' ist nicht angelegt"), "$1", oSplit.oMember.sProp("TaxKey", ""), True), _
-                            "", PublicEnums.wfEnumErrorTypes.wfErrorInternalError, 0)
+                            "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                         Return Nothing
 
                     End If
@@ -563,7 +563,7 @@ Public Class FMSTransfer
 
                     oClientInfo.oErrors.bAdd(0, _
                         StringFunctions.Replace(Dictionary.gsTranslate(oClientInfo, "Die Steuercodetransformation für Schlüssel '$1' ist nicht angelegt"), "$1", oPosMember.sProp("TaxKey", ""), True), _
-                        "", PublicEnums.wfEnumErrorTypes.wfErrorInternalError, 0)
+                        "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                     Return Nothing
 
                 End If
@@ -698,7 +698,7 @@ Public Class FMSTransfer
         ' with no error added.
         If lAccountType = 1 Then
 
-            rs = DataMethods.grsGetDBRecordset(oClientInfo, "DatevAccount,AccountNumber,DatevAutomatic", "tdImpersonalAccounts", "AccountID=" & lAccountID, , , PublicEnums.wfEnumDataSources.wfDBDataSourceTypeERP)
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, "DatevAccount,AccountNumber,DatevAutomatic", "tdImpersonalAccounts", "AccountID=" & lAccountID, , , PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             ' A missing impersonal account adds an error and returns "".
             If rs.EOF Then
@@ -730,7 +730,7 @@ Public Class FMSTransfer
 
         ElseIf lAccountType = 2 Then
 
-            sAccountNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDBDataSourceTypeERP)
+            sAccountNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             sAccount = Accounting.Main.Tools.gsTransformAccountNumber(oClientInfo, sAccountNumber, oTransfer.lTransformLength, oTransfer.lTransformMethod, True)
 
@@ -739,17 +739,17 @@ Public Class FMSTransfer
             If sAccount = "" Then
 
                 oClientInfo.oErrors.bAdd(0, StringFunctions.Replace(Dictionary.gsTranslate(oClientInfo, "Fehler bei der Kontentransformation von Konto '$1'"), "$1", sAccountNumber, True), _
-                    "", PublicEnums.wfEnumErrorTypes.wfErrorInternalError, 0)
+                    "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
 
             End If
 
-            sEUVATNumber = DataMethods.gsGetDBValue(oClientInfo, "EUVATNumber", "tdCustomers", "CustomerID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDBDataSourceTypeERP)
+            sEUVATNumber = DataMethods.gsGetDBValue(oClientInfo, "EUVATNumber", "tdCustomers", "CustomerID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             ' Without an EU VAT number the country code is used. "DE" is cleared so that domestic
             ' partners carry no EG-ID.
             If sEUVATNumber = "" Then
 
-                sEUVATNumber = DataMethods.gsGetDBValue(oClientInfo, "TAXEUCountry", "tdCustomers", "CustomerID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDBDataSourceTypeERP)
+                sEUVATNumber = DataMethods.gsGetDBValue(oClientInfo, "TAXEUCountry", "tdCustomers", "CustomerID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             End If
 
@@ -763,24 +763,24 @@ Public Class FMSTransfer
 
         ElseIf lAccountType = 3 Then
 
-            sEUVATNumber = DataMethods.gsGetDBValue(oClientInfo, "EUVATNumber", "tdSuppliers", "SupplierID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDBDataSourceTypeERP)
+            sEUVATNumber = DataMethods.gsGetDBValue(oClientInfo, "EUVATNumber", "tdSuppliers", "SupplierID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 
-            sAccountNumber = DataMethods.gsGetDBValue(oClientInfo, "SupplierNumber", "tdSuppliers", "SupplierID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDBDataSourceTypeERP)
+            sAccountNumber = DataMethods.gsGetDBValue(oClientInfo, "SupplierNumber", "tdSuppliers", "SupplierID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             sAccount = Accounting.Main.Tools.gsTransformAccountNumber(oClientInfo, sAccountNumber, oTransfer.lTransformLength, oTransfer.lTransformMethod, False)
 
             If sAccount = "" Then
 
                 oClientInfo.oErrors.bAdd(0, StringFunctions.Replace(Dictionary.gsTranslate(oClientInfo, "Fehler bei der Kontentransformation von Konto '$1'"), "$1", sAccountNumber, True), _
-                    "", PublicEnums.wfEnumErrorTypes.wfErrorInternalError, 0)
+                    "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
 
             End If
 
-            sEUVATNumber = DataMethods.gsGetDBValue(oClientInfo, "EUVATNumber", "tdSuppliers", "SupplierID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDBDataSourceTypeERP)
+            sEUVATNumber = DataMethods.gsGetDBValue(oClientInfo, "EUVATNumber", "tdSuppliers", "SupplierID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             If sEUVATNumber = "" Then
 
-                sEUVATNumber = DataMethods.gsGetDBValue(oClientInfo, "TAXEUCountry", "tdSuppliers", "SupplierID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDBDataSourceTypeERP)
+                sEUVATNumber = DataMethods.gsGetDBValue(oClientInfo, "TAXEUCountry", "tdSuppliers", "SupplierID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             End If
 
@@ -804,7 +804,7 @@ Public Class FMSTransfer
 
         ' The writer's numeric error code is appended to the message.
         If lError <> 0 Then oclientinfo.oErrors.bAdd(0, Dictionary.gsTranslate(oclientinfo, "Fehler bei Datev-Übergabe") & " " & lError, _
-        "", PublicEnums.wfEnumErrorTypes.wfErrorInternalError, 0)
+        "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
 
     End Sub
 

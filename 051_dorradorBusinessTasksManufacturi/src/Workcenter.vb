@@ -72,11 +72,11 @@ Public Class Workcenter
 			mbClear()
 
 			If Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Workcenter", "Load", lWorkcenterID, Me, sMsg) = False Then
-				oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfApplication)
+				oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
 				Exit Function
 			End If
 
-			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkcenters", "WorkcenterID=" & lWorkcenterID, "", "", PublicEnums.wfEnumDataSources.wfUseServerData)
+			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkcenters", "WorkcenterID=" & lWorkcenterID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 			' No matching row returns False without adding an error.
 			If oRs.EOF Then
@@ -181,7 +181,7 @@ Public Class Workcenter
 					Else
 
 						oClientInfo.LogSysEvent("Error saving Workcenter:Fields(" & sFields & "):Values(" & sValues & "):Errors(" & sErrors & ")")
-						oClientInfo.oErrors.bAdd(0, "Error saving Workcenter:Fields(" & sFields & "):Values(" & sValues & "):Errors(" & sErrors & ")", "", PublicEnums.wfEnumErrorTypes.wfApplication)
+						oClientInfo.oErrors.bAdd(0, "Error saving Workcenter:Fields(" & sFields & "):Values(" & sValues & "):Errors(" & sErrors & ")", "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
 
 					End If
 
@@ -208,7 +208,7 @@ Public Class Workcenter
 					Else
 
 						oClientInfo.LogSysEvent("Error saving Workcenter:Update(" & sUpdate & "):Errors(" & sErrors & ")")
-						oClientInfo.oErrors.bAdd(0, "Error saving Workcenter:Update(" & sUpdate & "):Errors(" & sErrors & ")", "", PublicEnums.wfEnumErrorTypes.wfApplication)
+						oClientInfo.oErrors.bAdd(0, "Error saving Workcenter:Update(" & sUpdate & "):Errors(" & sErrors & ")", "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
 
 					End If
 
@@ -219,7 +219,7 @@ Public Class Workcenter
 		Catch ex As Exception
 
 			oClientInfo.LogSysEvent("Error saving Workcenter:" & ex.Message)
-			oClientInfo.oErrors.bAdd(0, "Error saving Workcenter:" & ex.Message, "", PublicEnums.wfEnumErrorTypes.wfApplication)
+			oClientInfo.oErrors.bAdd(0, "Error saving Workcenter:" & ex.Message, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
 
 		End Try
 

@@ -117,7 +117,7 @@ Public Class WorkProcess
             ' A before-load event handler can cancel the load. Its message goes into the
             ' client's error list.
             If Not SysEvents.gbRaiseBeforeEventObject(oClientInfo, "WorkProcess", "Load", lWorkprocessID, Me, sErrorDescription) Then
-                Call oClientInfo.oErrors.bAdd(0, sErrorDescription, "", wfEnumErrorTypes.wfDBError)
+                Call oClientInfo.oErrors.bAdd(0, sErrorDescription, "", wfEnumErrorTypes.wfErrorTypeError)
                 GoTo ExitSub
             End If
 
@@ -219,7 +219,7 @@ ExitSub:
                         End If
                     Else
                         Call oClientInfo.LogSysEvent("Error saving Workprocess:Fields(" & sFieldNames & "):Values(" & sFieldValues & "):Errors(" & sErrors & ")")
-                        Call oClientInfo.oErrors.bAdd(0, "Error saving Workprocess:Fields(" & sFieldNames & "):Values(" & sFieldValues & "):Errors(" & sErrors & ")", "", wfEnumErrorTypes.wfDBError)
+                        Call oClientInfo.oErrors.bAdd(0, "Error saving Workprocess:Fields(" & sFieldNames & "):Values(" & sFieldValues & "):Errors(" & sErrors & ")", "", wfEnumErrorTypes.wfErrorTypeError)
                     End If
                 Else
                     sErrors = wfIBaseUpdate.BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdWorkprocesses", sErrors)
@@ -241,7 +241,7 @@ ExitSub:
                             End If
                         Else
                             Call oClientInfo.LogSysEvent("Error saving Workprocess:Update(" & sSQLUpdate & "):Errors(" & sErrors & ")")
-                            Call oClientInfo.oErrors.bAdd(0, "Error saving Workprocess:Update(" & sSQLUpdate & "):Errors(" & sErrors & ")", "", wfEnumErrorTypes.wfDBError)
+                            Call oClientInfo.oErrors.bAdd(0, "Error saving Workprocess:Update(" & sSQLUpdate & "):Errors(" & sErrors & ")", "", wfEnumErrorTypes.wfErrorTypeError)
                         End If
                     Else
                         gbSave = True
@@ -268,7 +268,7 @@ ExitSub:
             End If
         Catch oEx As Exception
             oClientInfo.LogSysEvent("Error saving Workprocess:" & oEx.Message)
-            Call oClientInfo.oErrors.bAdd(0, "Error saving Workprocess:" & oEx.Message, "", wfEnumErrorTypes.wfDBError)
+            Call oClientInfo.oErrors.bAdd(0, "Error saving Workprocess:" & oEx.Message, "", wfEnumErrorTypes.wfErrorTypeError)
         End Try
 
         msXMLLoadValues = sXml()

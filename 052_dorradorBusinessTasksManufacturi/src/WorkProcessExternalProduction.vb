@@ -98,7 +98,7 @@ Public Class WorkProcessExternalProduction
 			mbClear()
 
 			oRS = grsGetDBRecordset(oClientInfo, "*", "tdWorkProcessExternalProduction", _
-			"WorkprocessID=" & lWorkprocessID, , , wfEnumDataSources.wfDataSourceOnline)
+			"WorkprocessID=" & lWorkprocessID, , , wfEnumDataSources.wfDataSourceData)
 			' With no row, the members stay empty and gbLoad still returns True, with a
 			' baseline holding only the root element.
 			If Not oRS.EOF Then
@@ -139,7 +139,7 @@ Public Class WorkProcessExternalProduction
 
 		' Insert or update is decided by a row existing for this work process, not by any
 		' in-memory ID. This check runs outside Try, so its exceptions reach the caller.
-		blnInsert = Not gbDBExists(oClientInfo, "WorkProcessID", "tdWorkProcessExternalProduction", "WorkProcessID=" & lWorkProcessID, wfEnumDataSources.wfDataSourceOnline)
+		blnInsert = Not gbDBExists(oClientInfo, "WorkProcessID", "tdWorkProcessExternalProduction", "WorkProcessID=" & lWorkProcessID, wfEnumDataSources.wfDataSourceData)
 
 		Try
 			' Generate Update or Insert SQL-String

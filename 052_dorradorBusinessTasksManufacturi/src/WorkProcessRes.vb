@@ -111,7 +111,7 @@ Public Class WorkProcessRes
 
         oRs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkprocessResourceTimes", _
                 "ResourceID=" & lResourceID & " AND WorkProcessID=" & lWorkProcessID, _
-                "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataStongRead)
+                "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         Do While oRs.EOF = False
             oSubTime = New WorkProcessResTime
@@ -123,7 +123,7 @@ Public Class WorkProcessRes
 
         oRs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWorkprocessResourceCosts", _
                 "ResourceID=" & lResourceID & " AND WorkProcessID=" & lWorkProcessID, _
-                "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataStongRead)
+                "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         Do While oRs.EOF = False
             oSub = New WorkProcessResCost
@@ -204,7 +204,7 @@ Public Class WorkProcessRes
         ' Existence is matched on all three keys, so a changed ResourceGroupID inserts a new row
         ' instead of updating the old one.
         bInsert = Not Sys.Data.DataMethods.gbDBExists(oClientInfo, "WorkProcessID", "tdWorkProcessResources", _
-            "WorkProcessID=" & lWorkProcessID & " AND ResourceID=" & lResourceID & " AND ResourceGroupID=" & lResourceGroupID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataStongRead)
+            "WorkProcessID=" & lWorkProcessID & " AND ResourceID=" & lResourceID & " AND ResourceGroupID=" & lResourceGroupID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         Try
 
@@ -220,7 +220,7 @@ Public Class WorkProcessRes
                     End If
                 Else
                     oClientInfo.LogSysEvent("Error saving WorkProcessRes:Fields(" & sFields & "):Values(" & sValues & "):Errors(" & sErrors & ")")
-                    oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessRes:Fields(" & sFields & "):Values(" & sValues & "):Errors(" & sErrors & ")", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfError, 0)
+                    oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessRes:Fields(" & sFields & "):Values(" & sValues & "):Errors(" & sErrors & ")", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                 End If
 
             Else
@@ -236,7 +236,7 @@ Public Class WorkProcessRes
                     End If
                 Else
                     oClientInfo.LogSysEvent("Error saving WorkProcessRes:Update(" & sValues & "):Errors(" & sErrors & ")")
-                    oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessRes:Update(" & sValues & "):Errors(" & sErrors & ")", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfError, 0)
+                    oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessRes:Update(" & sValues & "):Errors(" & sErrors & ")", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                 End If
 
             End If
@@ -254,7 +254,7 @@ Public Class WorkProcessRes
 
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error saving WorkProcessRes:" & ex.Message)
-            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessRes:" & ex.Message, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfError, 0)
+            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessRes:" & ex.Message, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
 
         msXMLLoadValues = Me.sXml

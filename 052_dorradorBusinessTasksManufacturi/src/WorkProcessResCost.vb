@@ -135,7 +135,7 @@ Public Class WorkProcessResCost
                         gbSave = True
                     Else
                         oClientInfo.LogSysEvent("Error saving WorkProcessResCost:Fields(" & sFields & "):Values(" & sValues & "):Errors(" & sErrors & ")")
-                        oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResCost:Fields(" & sFields & "):Values(" & sValues & "):Errors(" & sErrors & ")", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfError, 0)
+                        oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResCost:Fields(" & sFields & "):Values(" & sValues & "):Errors(" & sErrors & ")", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
                 Else
                     sErrors = Base.Updates.wfIBaseUpdate.BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, _
@@ -153,7 +153,7 @@ Public Class WorkProcessResCost
                             gbSave = True
                         Else
                             oClientInfo.LogSysEvent("Error saving WorkProcessResCost:Update(" & sUpdate & "):Errors(" & sErrors & ")")
-                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResCost:Update(" & sUpdate & "):Errors(" & sErrors & ")", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfError, 0)
+                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResCost:Update(" & sUpdate & "):Errors(" & sErrors & ")", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                         End If
                     Else
                         gbSave = True
@@ -168,7 +168,7 @@ Public Class WorkProcessResCost
 
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error saving WorkProcessResCost:" & ex.Message)
-            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResCost:" & ex.Message, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfError, 0)
+            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResCost:" & ex.Message, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
 
         ' Reached after every insert or update attempt, including failed ones and caught

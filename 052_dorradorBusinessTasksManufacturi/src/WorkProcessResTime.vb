@@ -156,7 +156,7 @@ Public Class WorkProcessResTime
                         gbSave = True
                     Else
                         oClientInfo.LogSysEvent("Error saving WorkProcessResTime:Fields(" & sSQLFields & "):Values(" & sSQLValues & "):Errors(" & sErrorDescription & ")")
-                        oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResTime:Fields(" & sSQLFields & "):Values(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", PublicEnums.wfEnumErrorTypes.wfError, 0)
+                        oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResTime:Fields(" & sSQLFields & "):Values(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
                 Else
                     sErrorDescription = wfIBaseUpdate.BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdWorkProcessResourceTimes", sErrorDescription)
@@ -177,7 +177,7 @@ Public Class WorkProcessResTime
                             gbSave = True
                         Else
                             oClientInfo.LogSysEvent("Error saving WorkProcessResTime:Update(" & sSQLValues & "):Errors(" & sErrorDescription & ")")
-                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResTime:Update(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", PublicEnums.wfEnumErrorTypes.wfError, 0)
+                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResTime:Update(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                         End If
                     Else
                         gbSave = True
@@ -189,7 +189,7 @@ Public Class WorkProcessResTime
             End If
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error saving WorkProcessResTime:" & ex.Message)
-            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResTime:" & ex.Message, "", PublicEnums.wfEnumErrorTypes.wfError, 0)
+            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResTime:" & ex.Message, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
         ' Runs whether or not the save succeeded, so msXMLLoadValues then holds the generated
         ' ID and BaseTimeValue.

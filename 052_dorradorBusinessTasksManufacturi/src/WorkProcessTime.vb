@@ -147,7 +147,7 @@ Public Class WorkProcessTime
                             gbSave = True
                         Else
                             oClientInfo.LogSysEvent("Error saving WorkProcessTime:Fields(" & sSQLFields & "):Values(" & sSQLValues & "):Errors(" & sErrorDescription & ")")
-                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessTime:Fields(" & sSQLFields & "):Values(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", PublicEnums.wfEnumErrorTypes.wfError, 0)
+                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessTime:Fields(" & sSQLFields & "):Values(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                         End If
                     End If
                 Else
@@ -169,7 +169,7 @@ Public Class WorkProcessTime
                             gbSave = True
                         Else
                             oClientInfo.LogSysEvent("Error saving WorkProcessTime:Update(" & sSQLValues & "):Errors(" & sErrorDescription & ")")
-                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessTime:Update(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", PublicEnums.wfEnumErrorTypes.wfError, 0)
+                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessTime:Update(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                         End If
                     Else
                         gbSave = True
@@ -181,7 +181,7 @@ Public Class WorkProcessTime
             End If
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error saving WorkProcessTime:" & ex.Message)
-            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessTime:" & ex.Message, "", PublicEnums.wfEnumErrorTypes.wfError, 0)
+            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessTime:" & ex.Message, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
         ' Runs whether or not the save succeeded, so msXMLLoadValues then includes the
         ' generated ID and BaseTimeValue.

@@ -40,7 +40,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
         }
         public static string gsExportFormat(ClientInfo oClientInfo, int lFormat)
         {
-            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "TemplateDesc,Seperator,SeperatorField,ContainsHeader,DecimalSign,TextEncoding,ChangeSign", "tdImportTemplates", "TemplateID=" + lFormat, "", "", PublicEnums.wfEnumDataSources.Server);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "TemplateDesc,Seperator,SeperatorField,ContainsHeader,DecimalSign,TextEncoding,ChangeSign", "tdImportTemplates", "TemplateID=" + lFormat, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rs.EOF)
             {
@@ -66,7 +66,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             XmlNode fields = xml.createElement("Fields");
             template.appendChild(fields);
 
-            Recordset fs = DataMethods.grsGetDBRecordset(oClientInfo, "FieldName", "tdImportTemplateFields", "TemplateID=" + lFormat, string.Empty, "OrderIndex", PublicEnums.wfEnumDataSources.Server);
+            Recordset fs = DataMethods.grsGetDBRecordset(oClientInfo, "FieldName", "tdImportTemplateFields", "TemplateID=" + lFormat, string.Empty, "OrderIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!fs.EOF)
             {
@@ -157,7 +157,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 return 0;
             }
 
-            Recordset rsFields = DataMethods.grsGetDBRecordset(oClientInfo, "FieldName", "tsImportFields", "ImportType='BankRecord'", "", "", PublicEnums.wfEnumDataSources.CacheOnly);
+            Recordset rsFields = DataMethods.grsGetDBRecordset(oClientInfo, "FieldName", "tsImportFields", "ImportType='BankRecord'", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!rsFields.EOF)
             {
                 HashSet<string> fieldNames = new HashSet<string>(StringComparer.InvariantCultureIgnoreCase);
@@ -205,9 +205,9 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
         public static bool gbImport(ClientInfo oClientInfo, string sFile, int lBankAccountID, int lImportFormat, ref int lBankRecordBatchID, string sStatementName, DateTime dtStatementDate, string sDocumentNumber, int lSessionID)
         {
             FileReader oStream = null;
-            Recordset rsIFormat = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdImportTemplates", "TemplateID=" + lImportFormat, "", "", PublicEnums.wfEnumDataSources.Server);
-            Recordset rsIFields = DataMethods.grsGetDBRecordset(oClientInfo, "FieldName,OrderIndex", "tdImportTemplateFields", "TemplateID=" + lImportFormat, "", "OrderIndex", PublicEnums.wfEnumDataSources.Server);
-            Recordset rsIRecords = DataMethods.grsGetDBRecordset(oClientInfo, "*", sBankAccountImportRecords, "1=2", "", "", PublicEnums.wfEnumDataSources.Server);
+            Recordset rsIFormat = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdImportTemplates", "TemplateID=" + lImportFormat, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset rsIFields = DataMethods.grsGetDBRecordset(oClientInfo, "FieldName,OrderIndex", "tdImportTemplateFields", "TemplateID=" + lImportFormat, "", "OrderIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset rsIRecords = DataMethods.grsGetDBRecordset(oClientInfo, "*", sBankAccountImportRecords, "1=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             bool bError = false;
             string sSeperator;
             string sFieldSeperator;
@@ -294,7 +294,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
         /// </summary>
         private static XmlSerializer mGetSerializer(ClientInfo oClientInfo, int lImportFormat)
         {
-            string sNameSpace = DataMethods.gsGetDBValue(oClientInfo, "DefaultNamespace", "tdImportXMLTemplates", "TemplateID=" + lImportFormat, "", PublicEnums.wfEnumDataSources.Server);
+            string sNameSpace = DataMethods.gsGetDBValue(oClientInfo, "DefaultNamespace", "tdImportXMLTemplates", "TemplateID=" + lImportFormat, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             switch (lImportFormat)
             {
                 case 3:
@@ -336,7 +336,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 string sDocumentNumber = string.Empty;
 
                 // Belegnummer bestimmen
-                int lIndex = DataMethods.glGetDBValue(oClientInfo, "DocumentNumberTag", "tdBankAccounts", "BankAccountID=" + lBankAccountID, 0, PublicEnums.wfEnumDataSources.Server);
+                int lIndex = DataMethods.glGetDBValue(oClientInfo, "DocumentNumberTag", "tdBankAccounts", "BankAccountID=" + lBankAccountID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // DocumentNumberTag 1 prefers the statement name, any other value prefers the
                 // document number. The message ID is the last fallback.
                 if (lIndex == 1)
@@ -368,7 +368,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 // Prüfung bereits vorhandene Daten
                 if (bCheckExists)
                 {
-                    if (DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdBankAccountImportBatches", "StatementName=@Identification AND BankAccountID=" + lBankAccountID, new QueryParams("Identification", sName), PublicEnums.wfEnumDataSources.Server))
+                    if (DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdBankAccountImportBatches", "StatementName=@Identification AND BankAccountID=" + lBankAccountID, new QueryParams("Identification", sName), PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         return String.Format(Dictionary.gsTranslate(oClientInfo, "Der Kontoauszug '{0}' wurde bereits importiert."), sName);
                     }
@@ -468,7 +468,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             {
                 // tranaction Id prüfen
                 QueryParams qry = new QueryParams("id", oTransaction.sTransactionId);
-                if (!DataMethods.gbDBExistsPQ(oClientInfo, "BankRecordID", sBankAccountImportRecords, "paypal_transaction_id=@id COLLATE Latin1_General_CS_AS", qry, PublicEnums.wfEnumDataSources.Server))
+                if (!DataMethods.gbDBExistsPQ(oClientInfo, "BankRecordID", sBankAccountImportRecords, "paypal_transaction_id=@id COLLATE Latin1_General_CS_AS", qry, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     int lRecordID = RecordID.glGetNextRecordID(oClientInfo, sBankAccountImportRecords);
                     string name = oTransaction.sPayerGivenName;
@@ -548,7 +548,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             }
 
             int lBankRecordBatchID = 0;
-            Recordset rsImportRecords = DataMethods.grsGetDBRecordset(oClientInfo, "*", sBankAccountImportRecords, "1=2", "", "", PublicEnums.wfEnumDataSources.Server);
+            Recordset rsImportRecords = DataMethods.grsGetDBRecordset(oClientInfo, "*", sBankAccountImportRecords, "1=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             return gsXMLImport(oClientInfo, oDocument, rsImportRecords, ref lBankRecordBatchID, ref lBatches, true, lSessionID);
         }
 
@@ -678,7 +678,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
                         if (!string.IsNullOrEmpty(oDocument.Identification))
                         {
-                            if (DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdBankAccountImportBatches", "StatementName=@Identification", new QueryParams("Identification", oDocument.Identification), PublicEnums.wfEnumDataSources.Server))
+                            if (DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdBankAccountImportBatches", "StatementName=@Identification", new QueryParams("Identification", oDocument.Identification), PublicEnums.wfEnumDataSources.wfDataSourceData))
                             {
                                 if (lMatchCount == 1) return "Msg;" + String.Format(Dictionary.gsTranslate(oClientInfo, "Der Kontoauszug '{0}' wurde bereits importiert. Möchten Sie dennoch fortfahren ?"), oDocument.Identification);
                                 return "Msg;" + String.Format(Dictionary.gsTranslate(oClientInfo, "Mindestens einer von {0} Kontoauszügen wurde bereits importiert. Möchten Sie dennoch fortfahren ?"), lMatchCount);
@@ -691,7 +691,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
                 List<string> oErrors = new List<string>();
 
-                Recordset rsImportRecords = DataMethods.grsGetDBRecordset(oClientInfo, "*", sBankAccountImportRecords, "1=2", "", "", PublicEnums.wfEnumDataSources.Server);
+                Recordset rsImportRecords = DataMethods.grsGetDBRecordset(oClientInfo, "*", sBankAccountImportRecords, "1=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 foreach (Match match in DocumentMatches)
                 {
@@ -781,14 +781,14 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 if (!string.IsNullOrEmpty(WhereStatement)) WhereStatement += " OR ";
                 WhereStatement += "(replace(AccountNumber, ' ', '') LIKE " + ("%" + StringFunctions.Replace(oBankAccount.sAccountNumber, " ", "", true)).gs2Sql() + " AND replace(BankNumber, ' ', '')=" + StringFunctions.Replace(oBankAccount.sBankNumber, " ", "", true).gs2Sql() + ")";
             }
-            return DataMethods.glGetDBValue(oClientinfo, "BankAccountID", "tdBankAccounts", WhereStatement, 0, PublicEnums.wfEnumDataSources.Server);
+            return DataMethods.glGetDBValue(oClientinfo, "BankAccountID", "tdBankAccounts", WhereStatement, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         public static string gsGetBankName(ClientInfo oClientInfo, string sBankBIC)
         {
             if (string.IsNullOrEmpty(sBankBIC)) return string.Empty;
 
-            return DataMethods.gsGetDBValue(oClientInfo, "BankName", "tsBankNumbers", "BankBic=" + sBankBIC.Trim().gs2Sql(), "", PublicEnums.wfEnumDataSources.CacheOrServer);
+            return DataMethods.gsGetDBValue(oClientInfo, "BankName", "tsBankNumbers", "BankBic=" + sBankBIC.Trim().gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         private static string msGetSeperator(string sSeperator)
@@ -832,7 +832,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             DynamicObject oImportData = new DynamicObject();
             bool bContainsHeader;
 
-            Recordset rsIFormat = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdImportTemplates", "TemplateID=" + lImportFormat, "", "", PublicEnums.wfEnumDataSources.Server);
+            Recordset rsIFormat = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdImportTemplates", "TemplateID=" + lImportFormat, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             string sSeperator;
             string sFieldSeperator;
             int lEncoding;
@@ -881,7 +881,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
         private static Recordset mGetImportRecords(ClientInfo oClientInfo, int lBankRecordID)
         {
-            return DataMethods.grsGetDBRecordset(oClientInfo, "*", sBankAccountImportRecords, "BankRecordID=" + lBankRecordID, "", "", PublicEnums.wfEnumDataSources.Server);
+            return DataMethods.grsGetDBRecordset(oClientInfo, "*", sBankAccountImportRecords, "BankRecordID=" + lBankRecordID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         /// <summary>
@@ -1005,10 +1005,10 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
         public static int glCreateBookings(ClientInfo oClientinfo, int lBatchID, int lClarificationAccount)
         {
             // Buchungen Erzeugen // // gibt SessionID zurück
-            Recordset rsBatch = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdBankAccountImportBatches INNER JOIN tdBankAccounts on tdBankAccounts.BankAccountID = tdBankAccountImportBatches.BankAccountID", "BankRecordBatchID=" + lBatchID, "", "", PublicEnums.wfEnumDataSources.Server);
+            Recordset rsBatch = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdBankAccountImportBatches INNER JOIN tdBankAccounts on tdBankAccounts.BankAccountID = tdBankAccountImportBatches.BankAccountID", "BankRecordBatchID=" + lBatchID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (rsBatch.EOF) return 0;
 
-            Recordset rsData = DataMethods.grsGetDBRecordset(oClientinfo, "*", sBankAccountImportRecords, "BankRecordBatchID=" + lBatchID + " AND (SessionPosID is null or SessionPosID = 0)", "", "", PublicEnums.wfEnumDataSources.Server);
+            Recordset rsData = DataMethods.grsGetDBRecordset(oClientinfo, "*", sBankAccountImportRecords, "BankRecordBatchID=" + lBatchID + " AND (SessionPosID is null or SessionPosID = 0)", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rsData.EOF)
             {
@@ -1025,14 +1025,14 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             {
                 if (lSessionID != 0)
                 {
-                    lDivisionNr = DataMethods.glGetDBValue(oClientinfo, "DivisionNr", "tdBookingSessions", "SessionID=" + lSessionID, 0, PublicEnums.wfEnumDataSources.Server);
+                    lDivisionNr = DataMethods.glGetDBValue(oClientinfo, "DivisionNr", "tdBookingSessions", "SessionID=" + lSessionID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 if (lDivisionNr == 0) lDivisionNr = oClientinfo.oClientProperties.lDivisionNr;
             }
 
             int lBookingJournalID = 0;
-            if (lSessionID != 0) lBookingJournalID = DataMethods.glGetDBValue(oClientinfo, "BookingJournalID", "tdBookingSessions", "SessionID=" + lSessionID, 0, PublicEnums.wfEnumDataSources.Server);
-            if (lBookingJournalID == 0) lBookingJournalID = DataMethods.glGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingJournalIDImportBankRecords' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.Server);
+            if (lSessionID != 0) lBookingJournalID = DataMethods.glGetDBValue(oClientinfo, "BookingJournalID", "tdBookingSessions", "SessionID=" + lSessionID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            if (lBookingJournalID == 0) lBookingJournalID = DataMethods.glGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingJournalIDImportBankRecords' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lBookingJournalID == 0)
             {
@@ -1044,7 +1044,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
             DateTime dtStatementDate = rsBatch["StatementDate"].dtValue;
             string sSessionDesc = null;
-            if (lSessionID != 0) sSessionDesc = DataMethods.gsGetDBValue(oClientinfo, "SessionDesc", "tdBookingSessions", "SessionID=" + lSessionID, "", PublicEnums.wfEnumDataSources.Server);
+            if (lSessionID != 0) sSessionDesc = DataMethods.gsGetDBValue(oClientinfo, "SessionDesc", "tdBookingSessions", "SessionID=" + lSessionID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (string.IsNullOrEmpty(sSessionDesc)) sSessionDesc = Dictionary.gsTranslate(oClientinfo, "Kontoauszug") + " " + rsBatch["BankAccountName"].sValue + " " + oClientinfo.oClientProperties.dtBookingDate.ToShortDateString();
 
             if (lSessionID == 0)
@@ -1057,16 +1057,16 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             }
             else
             {
-                DateTime dtBookingDate = DataMethods.gdtGetDBValue(oClientinfo, "BookingDate", "tdBookingSessions", "SessionID=" + lSessionID, new DateTime(0), PublicEnums.wfEnumDataSources.Server);
+                DateTime dtBookingDate = DataMethods.gdtGetDBValue(oClientinfo, "BookingDate", "tdBookingSessions", "SessionID=" + lSessionID, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (dtBookingDate > DateTime.MinValue)
                 {
                     dtStatementDate = dtBookingDate;
                 }
             }
 
-            bool bNoPartialPayment = DataMethods.gbGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='NoPartialPaymentImportBankRecords' AND DivisionNr=" + lDivisionNr, false, PublicEnums.wfEnumDataSources.Server);
-            bool bKeepBookingText = DataMethods.gbGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='KeepBookingTextImportBankRecords' AND DivisionNr=" + lDivisionNr, false, PublicEnums.wfEnumDataSources.Server);
-            bool bOPAsDocumentNumber = DataMethods.gbGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='OPAsDocumentNumberImportBankRecords' AND DivisionNr=" + lDivisionNr, false, PublicEnums.wfEnumDataSources.Server);
+            bool bNoPartialPayment = DataMethods.gbGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='NoPartialPaymentImportBankRecords' AND DivisionNr=" + lDivisionNr, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            bool bKeepBookingText = DataMethods.gbGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='KeepBookingTextImportBankRecords' AND DivisionNr=" + lDivisionNr, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            bool bOPAsDocumentNumber = DataMethods.gbGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='OPAsDocumentNumberImportBankRecords' AND DivisionNr=" + lDivisionNr, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             string sStatementName = rsBatch["StatementName"].sValue;
             string sDocumentNumber = rsBatch["DocumentNumber"].sValue;
 
@@ -1114,7 +1114,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
                 string sFindClause = "BankRecordBatchID=" + lImportBankBatchID;
 
-                if (DataMethods.glGetDBCount(oclientinfo, sBankAccountImportRecords, sFindClause + " AND SessionPosID > 0", "*", PublicEnums.wfEnumDataSources.Server) > 0)
+                if (DataMethods.glGetDBCount(oclientinfo, sBankAccountImportRecords, sFindClause + " AND SessionPosID > 0", "*", PublicEnums.wfEnumDataSources.wfDataSourceData) > 0)
                 {
                     oclientinfo.oErrors.bAdd(Dictionary.gsTranslate(oclientinfo, "Die Sitzung kann nicht geöscht werden, da hierzu schon Buchungen erzeugt wurden."));
                     return false;
@@ -1306,7 +1306,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
         public static int glCreateBatch(ClientInfo oClientInfo, int lAccountID, string sStatementName, string sDocumentNumber, DateTime dtStatementDate, int lSessionID)
         {
             int lBankRecordBatchID = RecordID.glGetNextRecordID(oClientInfo, "tdBankAccountImportBatches");
-            string sBankAccountName = DataMethods.gsGetDBValue(oClientInfo, "BankAccountName", "tdBankAccounts", "BankAccountID=" + lAccountID, "", PublicEnums.wfEnumDataSources.Server);
+            string sBankAccountName = DataMethods.gsGetDBValue(oClientInfo, "BankAccountName", "tdBankAccounts", "BankAccountID=" + lAccountID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             string sSQL = string.Format("INSERT tdBankAccountImportBatches(BankRecordBatchID,UserInitials,ImportDate,BankAccountID,StatementName,DocumentNumber,StatementDate,BatchDesc,SessionID) VALUES({0},{1},{2},{3},{4},{5},{6},{7},{8})", lBankRecordBatchID, DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), DataTools.gsDateTime2Sql(DateTime.Now), lAccountID, sStatementName.gs2Sql(100), sDocumentNumber.gs2Sql(50), DataTools.gsDateTime2Sql(dtStatementDate), DataTools.gsStr2Sql(StringFunctions.Left(sBankAccountName + " " + DateTime.Today, 50)), lSessionID);
             DataMethods2.glDBExecute(oClientInfo, sSQL);
             return lBankRecordBatchID;
@@ -1460,8 +1460,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             string sFromName = rsRecord["FromName1"].sValue + " " + rsRecord["FromName2"].sValue;
             string sFindClause = "BankRecordID=" + lBankRecordID;
             string sUpdateTable = sBankAccountImportRecords;
-            Recordset rsRules = DataMethods.grsGetDBRecordsetCache(oClientinfo, "*", "tdImportDetectionRules", "", "", "", PublicEnums.wfEnumDataSources.Server);
-            int iBankAccountID = DataMethods.glGetDBValue(oClientinfo, "BankAccountID", "tdBankAccountImportBatches b inner join tdBankAccountImportRecords r on r.BankRecordBatchID=b.BankRecordBatchID", sFindClause, 0, PublicEnums.wfEnumDataSources.Server);
+            Recordset rsRules = DataMethods.grsGetDBRecordsetCache(oClientinfo, "*", "tdImportDetectionRules", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            int iBankAccountID = DataMethods.glGetDBValue(oClientinfo, "BankAccountID", "tdBankAccountImportBatches b inner join tdBankAccountImportRecords r on r.BankRecordBatchID=b.BankRecordBatchID", sFindClause, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsRules.EOF)
             {
                 bool bConditionsMet = false;
@@ -1476,7 +1476,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     continue;
                 }
 
-                Recordset rsCondition = DataMethods.grsGetDBRecordsetCache(oClientinfo, "*", "tdImportDetectionRuleConditions", "SimpleConditionsValue IS NOT NULL AND UseCondition=-1 AND ImportDetectionRuleID=" + lRuleID, "", "", PublicEnums.wfEnumDataSources.Server);
+                Recordset rsCondition = DataMethods.grsGetDBRecordsetCache(oClientinfo, "*", "tdImportDetectionRuleConditions", "SimpleConditionsValue IS NOT NULL AND UseCondition=-1 AND ImportDetectionRuleID=" + lRuleID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (!rsCondition.EOF)
                 {
@@ -1529,7 +1529,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 if (bConditionsMet)
                 {
                     // regel gefunden // massnahmen durchführen
-                    Recordset rsAction = DataMethods.grsGetDBRecordsetCache(oClientinfo, "*", "tdImportDetectionRuleActions", "SimpleActionsValue IS NOT NULL AND UseAction=-1 AND ImportDetectionRuleID=" + lRuleID, "", "", PublicEnums.wfEnumDataSources.Server);
+                    Recordset rsAction = DataMethods.grsGetDBRecordsetCache(oClientinfo, "*", "tdImportDetectionRuleActions", "SimpleActionsValue IS NOT NULL AND UseAction=-1 AND ImportDetectionRuleID=" + lRuleID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!rsAction.EOF)
                     {
                         bool bRunUpdate = false;
@@ -1586,7 +1586,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                                         {
                                             if (rsRecord["SupplierID"].lValue == 0)
                                             {
-                                                int iSupplierID = DataMethods.glGetDBValue(oClientinfo, "SupplierID", "tdOpenItemsCredMain", "OpenItemID=" + iDetectionActionsValue, 0, PublicEnums.wfEnumDataSources.Server);
+                                                int iSupplierID = DataMethods.glGetDBValue(oClientinfo, "SupplierID", "tdOpenItemsCredMain", "OpenItemID=" + iDetectionActionsValue, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                                                 if (iSupplierID > 0)
                                                 {
                                                     if (DataMethods2.glDBUpdate(oClientinfo, sUpdateTable, "SupplierID=" + iSupplierID, sFindClause) == 1) rsRecord["SupplierID"].Value = iSupplierID;
@@ -1603,7 +1603,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                                         {
                                             if (rsRecord["CustomerID"].lValue == 0)
                                             {
-                                                int lCustomerID = DataMethods.glGetDBValue(oClientinfo, "CustomerID", "tdOpenItemsDebtMain", "OpenItemID=" + iDetectionActionsValue, 0, PublicEnums.wfEnumDataSources.Server);
+                                                int lCustomerID = DataMethods.glGetDBValue(oClientinfo, "CustomerID", "tdOpenItemsDebtMain", "OpenItemID=" + iDetectionActionsValue, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                                                 if (lCustomerID > 0)
                                                 {
                                                     if (DataMethods2.glDBUpdate(oClientinfo, sUpdateTable, "CustomerID=" + lCustomerID, sFindClause) == 1) rsRecord["CustomerID"].Value = lCustomerID;
@@ -1679,7 +1679,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
             string sResult = "";
             int lCustomerID = 0;
-            Recordset rsBaseNumbers = DataMethods.grsGetDBRecordset(oclientinfo, "Numeric,NumberPrefix,NumberDigits", "tdBaseNumberFormats", "EntityName='Customers'", "", "", PublicEnums.wfEnumDataSources.Server);
+            Recordset rsBaseNumbers = DataMethods.grsGetDBRecordset(oclientinfo, "Numeric,NumberPrefix,NumberDigits", "tdBaseNumberFormats", "EntityName='Customers'", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             bool bNumericBase = false;
             string sNumberPrefixBase = string.Empty;
             int lNumberDigitsBase = 0;
@@ -1691,7 +1691,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 lNumberDigitsBase = rsBaseNumbers["NumberDigits"].lValue;
             }
 
-            Recordset rsCustomerNumber = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=1", "", "", PublicEnums.wfEnumDataSources.Server);
+            Recordset rsCustomerNumber = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=1", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             string sField = rsRecord["RefText"].sValue;
             while (!rsCustomerNumber.EOF)
@@ -1744,7 +1744,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
             string sResult = "";
             int lSupplierID = 0;
-            Recordset rsBaseNumbers = DataMethods.grsGetDBRecordset(oclientinfo, "Numeric,NumberPrefix,NumberDigits", "tdBaseNumberFormats", "EntityName='Suppliers'", "", "", PublicEnums.wfEnumDataSources.Server);
+            Recordset rsBaseNumbers = DataMethods.grsGetDBRecordset(oclientinfo, "Numeric,NumberPrefix,NumberDigits", "tdBaseNumberFormats", "EntityName='Suppliers'", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             bool bNumericBase = false;
             string sNumberPrefixBase = string.Empty;
             int lNumberDigitsBase = 0;
@@ -1756,7 +1756,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 lNumberDigitsBase = rsBaseNumbers["NumberDigits"].lValue;
             }
 
-            Recordset rsSupplierNumber = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=2", "", "", PublicEnums.wfEnumDataSources.Server);
+            Recordset rsSupplierNumber = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             string sField = rsRecord["RefText"].sValue;
             while (!rsSupplierNumber.EOF)
@@ -1837,7 +1837,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             if (sField.bIsNotNullOrEmpty())
             {
                 // Base Parameters
-                Recordset rsBaseNumbers = DataMethods.grsGetDBRecordset(oClientinfo, "NumberInitials,DigitsYear,DigitsNumber,DigitsDivision,DelimiterChar", "tdOrderNumberRanges", "OrderType=0 AND NumberRange='RG'", "", "", PublicEnums.wfEnumDataSources.Server);
+                Recordset rsBaseNumbers = DataMethods.grsGetDBRecordset(oClientinfo, "NumberInitials,DigitsYear,DigitsNumber,DigitsDivision,DelimiterChar", "tdOrderNumberRanges", "OrderType=0 AND NumberRange='RG'", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 int lNumberDigits = 0;
                 int lYearDigits = 0;
                 int lDivisionDigits = 0;
@@ -1853,7 +1853,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 }
 
                 // 1. Durchlauf mit Prefix -> Base Nr.
-                Recordset rsReader = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=3", "", "", PublicEnums.wfEnumDataSources.Server);
+                Recordset rsReader = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=3", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (!rsReader.EOF)
                 {
@@ -1903,7 +1903,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
             if (sOpenItems.bIsNullOrEmpty())
             {
-                if (DataMethods.gbGetDBValue(oClientinfo, "PropertyValue", "tdImportDetectionGeneral", "PropertyName='SearchReferenceText'", false, PublicEnums.wfEnumDataSources.Server))
+                if (DataMethods.gbGetDBValue(oClientinfo, "PropertyValue", "tdImportDetectionGeneral", "PropertyName='SearchReferenceText'", false, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     string PaymentRefInfo = rsRecord["PaymentRefInfo"].sValue;
                     Recordset rsPrefixes = null;
@@ -1918,10 +1918,10 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     // alone. With no type 5 prefixes, only the bare value is looked up.
                     if (!PaymentRefInfo.bIsNullOrEmpty())
                     {
-                        rsPrefixes = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=5", "", "", PublicEnums.wfEnumDataSources.Server);
+                        rsPrefixes = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=5", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (rsPrefixes.EOF)
                         {
-                            int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsDebtMain", sClause.gsClauseAnd("ReferenceText=" + PaymentRefInfo.gs2Sql()), 0, PublicEnums.wfEnumDataSources.Server);
+                            int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsDebtMain", sClause.gsClauseAnd("ReferenceText=" + PaymentRefInfo.gs2Sql()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                             if (lFind != 0) sOpenItems = lFind.ToString();
                         }
                         else
@@ -1930,7 +1930,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                             while (!rsPrefixes.EOF)
                             {
                                 string sPrefix1 = rsPrefixes["DetectionPrefix"].sValue;
-                                int iFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsDebtMain", sClause.gsClauseAnd("ReferenceText=" + (sPrefix1 + PaymentRefInfo).gs2Sql()), 0, PublicEnums.wfEnumDataSources.Server);
+                                int iFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsDebtMain", sClause.gsClauseAnd("ReferenceText=" + (sPrefix1 + PaymentRefInfo).gs2Sql()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                                 if (iFind != 0)
                                 {
                                     sOpenItems = iFind.ToString();
@@ -1943,7 +1943,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                             // nix gefunden, dann ohne prefix suchen
                             if (sOpenItems.bIsNullOrEmpty())
                             {
-                                int iFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsDebtMain", sClause.gsClauseAnd("ReferenceText=" + PaymentRefInfo.gs2Sql()), 0, PublicEnums.wfEnumDataSources.Server);
+                                int iFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsDebtMain", sClause.gsClauseAnd("ReferenceText=" + PaymentRefInfo.gs2Sql()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                                 if (iFind != 0) sOpenItems = iFind.ToString();
                             }
                         }
@@ -1958,7 +1958,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                         {
                             if (rsPrefixes == null)
                             {
-                                rsPrefixes = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=5", "", "", PublicEnums.wfEnumDataSources.Server);
+                                rsPrefixes = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=5", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             } else
                             {
                                 rsPrefixes.MoveFirst();
@@ -2016,7 +2016,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                                     if (!string.IsNullOrEmpty(sValue))
                                     {
                                         // Prüfung erst Rechnungsnummer
-                                        int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsDebtMain", sClause.gsClauseAnd("ReferenceText=" + sValue.gs2Sql()), 0, PublicEnums.wfEnumDataSources.Server);
+                                        int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsDebtMain", sClause.gsClauseAnd("ReferenceText=" + sValue.gs2Sql()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                                         if (lFind == 0)
                                         {
@@ -2025,7 +2025,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                                             {
                                                 sDetectionPrefix = StringFunctions.gsGetNumber(sDetectionPrefix);
                                             }
-                                            lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsDebtMain", sClause.gsClauseAnd("ReferenceText=" + (sDetectionPrefix + sValue).gs2Sql()), 0, PublicEnums.wfEnumDataSources.Server);
+                                            lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsDebtMain", sClause.gsClauseAnd("ReferenceText=" + (sDetectionPrefix + sValue).gs2Sql()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                                         }
 
                                         // wurde etwas gefunden ?
@@ -2050,7 +2050,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                             PaymentRefInfo = rsRecord["RefText" + lCounter].sValue;
                             if (!string.IsNullOrEmpty(PaymentRefInfo) && PaymentRefInfo.Length < 31)
                             {
-                                int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsDebtMain", sClause.gsClauseAnd("ReferenceText=" + PaymentRefInfo.gs2Sql()), 0, PublicEnums.wfEnumDataSources.Server);
+                                int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsDebtMain", sClause.gsClauseAnd("ReferenceText=" + PaymentRefInfo.gs2Sql()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                                 if (lFind != 0)
                                 {
                                     sOpenItems = lFind.ToString();
@@ -2080,7 +2080,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 if (rsRecord["CustomerID"].lValue == 0)
                 {
                     // With several open items, the customer of an arbitrary one of them is taken.
-                    int lCustomerID = DataMethods.glGetDBValue(oClientinfo, "CustomerID", "tdOpenItemsDebtMain", "OpenItemID IN (" + sOpenItems + ")", 0, PublicEnums.wfEnumDataSources.Server);
+                    int lCustomerID = DataMethods.glGetDBValue(oClientinfo, "CustomerID", "tdOpenItemsDebtMain", "OpenItemID IN (" + sOpenItems + ")", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lCustomerID > 0)
                     {
                         rsRecord["CustomerID"].Value = lCustomerID;
@@ -2096,7 +2096,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     sbClause.Append(sOpenItems);
                     sbClause.Append(")");
 
-                    FastRecordset rsFastOpenItems = DataMethods.gfrsGetFastRecordset(oClientinfo, "OpenItemID,DivisionNr", "tdOpenItemsDebtMain", sbClause.ToString(), "", "", PublicEnums.wfEnumDataSources.Server);
+                    FastRecordset rsFastOpenItems = DataMethods.gfrsGetFastRecordset(oClientinfo, "OpenItemID,DivisionNr", "tdOpenItemsDebtMain", sbClause.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!rsFastOpenItems.EOF)
                     {
                         // Only items in the division of the first returned row are linked, so one
@@ -2110,7 +2110,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                                 int iOpenItemID = rsFastOpenItems[0].lValue;
 
                                 string sFindClause = "BankRecordID=" + lBankRecordID + " AND OpenItemType=0 AND OpenItemID=" + iOpenItemID;
-                                if (!DataMethods.gbDBExists(oClientinfo, "BankRecordID", "tdBankAccountImportRecordOpenItems", sFindClause, PublicEnums.wfEnumDataSources.Server))
+                                if (!DataMethods.gbDBExists(oClientinfo, "BankRecordID", "tdBankAccountImportRecordOpenItems", sFindClause, PublicEnums.wfEnumDataSources.wfDataSourceData))
                                 {
                                     if (mbInsertOpenItemsRecord(oClientinfo, rsRecord, iOpenItemID, wfClientType.Customer)) bRecordCreated = true;
                                 }
@@ -2153,7 +2153,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             if (sField.bIsNotNullOrEmpty())
             {
                 // Base Parameters
-                Recordset rsBaseNumbers = DataMethods.grsGetDBRecordset(oClientinfo, "NumberInitials,DigitsYear,DigitsNumber,DigitsDivision,DelimiterChar", "tdOrderNumberRanges", "OrderType=1 AND NumberRange='RE'", "", "", PublicEnums.wfEnumDataSources.Server);
+                Recordset rsBaseNumbers = DataMethods.grsGetDBRecordset(oClientinfo, "NumberInitials,DigitsYear,DigitsNumber,DigitsDivision,DelimiterChar", "tdOrderNumberRanges", "OrderType=1 AND NumberRange='RE'", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 int lNumberDigits = 0;
                 int lYearDigits = 0;
                 int lDivisionDigits = 0;
@@ -2169,7 +2169,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 }
 
                 // 1. Durchlauf mit Prefix -> Base Nr.
-                Recordset rsReader = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=4", "", "", PublicEnums.wfEnumDataSources.Server);
+                Recordset rsReader = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=4", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!rsReader.EOF)
                 {
                     while (!rsReader.EOF)
@@ -2211,7 +2211,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
             if (sOpenItems.bIsNullOrEmpty() && !string.IsNullOrEmpty(sPaymentRefInfo))
             { // Prüfung der Bankfelder, wenn gewünscht, sonst wir das Ergebnis nicht zugeordnet
-                if (DataMethods.gbGetDBValue(oClientinfo, "PropertyValue", "tdImportDetectionGeneral", "PropertyName='SearchReferenceText'", false, PublicEnums.wfEnumDataSources.Server))
+                if (DataMethods.gbGetDBValue(oClientinfo, "PropertyValue", "tdImportDetectionGeneral", "PropertyName='SearchReferenceText'", false, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     string sClause = string.Empty;
                     int lSupplierID = rsRecord["SupplierID"].lValue;
@@ -2220,10 +2220,10 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
 
 
-                    Recordset rsPrefixes = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=5", "", "", PublicEnums.wfEnumDataSources.Server);
+                    Recordset rsPrefixes = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdImportDetectionPrefixes", "DetectionPrefixType=5", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (rsPrefixes.EOF)
                     {
-                        int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsCredMain", sClause.gsClauseAnd("OpenItemNr=" + sPaymentRefInfo.gs2Sql()), 0, PublicEnums.wfEnumDataSources.Server);
+                        int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsCredMain", sClause.gsClauseAnd("OpenItemNr=" + sPaymentRefInfo.gs2Sql()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (lFind != 0) sOpenItems = lFind.ToString();
                     }
                     else
@@ -2232,7 +2232,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                         while (!rsPrefixes.EOF)
                         {
                             string sPrefix2 = rsPrefixes["DetectionPrefix"].sValue;
-                            int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsCredMain", sClause.gsClauseAnd("OpenItemNr=" + (sPrefix2 + sPaymentRefInfo).gs2Sql()), 0, PublicEnums.wfEnumDataSources.Server);
+                            int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsCredMain", sClause.gsClauseAnd("OpenItemNr=" + (sPrefix2 + sPaymentRefInfo).gs2Sql()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                             if (lFind != 0)
                             {
                                 sOpenItems = lFind.ToString();
@@ -2245,7 +2245,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                         // nix gefunden, dann ohne prefix suchen
                         if (sOpenItems.bIsNullOrEmpty())
                         {
-                            int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsCredMain", sClause.gsClauseAnd("OpenItemNr=" + sPaymentRefInfo.gs2Sql()), 0, PublicEnums.wfEnumDataSources.Server);
+                            int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", "tdOpenItemsCredMain", sClause.gsClauseAnd("OpenItemNr=" + sPaymentRefInfo.gs2Sql()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                             if (lFind != 0) sOpenItems = lFind.ToString();
                         }
                     }
@@ -2265,7 +2265,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 bool bRecordCreated = false;
                 if (rsRecord["SupplierID"].lValue == 0)
                 {
-                    int lSupplierID = DataMethods.glGetDBValue(oClientinfo, "SupplierID", "tdOpenItemsCredMain", "OpenItemID IN (" + sOpenItems + ")", 0, PublicEnums.wfEnumDataSources.Server);
+                    int lSupplierID = DataMethods.glGetDBValue(oClientinfo, "SupplierID", "tdOpenItemsCredMain", "OpenItemID IN (" + sOpenItems + ")", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lSupplierID > 0)
                     {
                         rsRecord["SupplierID"].Value = lSupplierID;
@@ -2281,7 +2281,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     sbClause.Append(sOpenItems);
                     sbClause.Append(")");
 
-                    FastRecordset rsFastOpenItems = DataMethods.gfrsGetFastRecordset(oClientinfo, "OpenItemID,DivisionNr", "tdOpenItemsCredMain", sbClause.ToString(), "", "", PublicEnums.wfEnumDataSources.Server);
+                    FastRecordset rsFastOpenItems = DataMethods.gfrsGetFastRecordset(oClientinfo, "OpenItemID,DivisionNr", "tdOpenItemsCredMain", sbClause.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!rsFastOpenItems.EOF)
                     {
                         // Same single-division rule as on the customer side.
@@ -2294,7 +2294,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                                 int iOpenItemID = rsFastOpenItems[0].lValue;
 
                                 string sFindClause = "BankRecordID=" + lBankRecordID + " AND OpenItemType=1 AND OpenItemID=" + iOpenItemID;
-                                if (!DataMethods.gbDBExists(oClientinfo, "BankRecordID", "tdBankAccountImportRecordOpenItems", sFindClause, PublicEnums.wfEnumDataSources.Server))
+                                if (!DataMethods.gbDBExists(oClientinfo, "BankRecordID", "tdBankAccountImportRecordOpenItems", sFindClause, PublicEnums.wfEnumDataSources.wfDataSourceData))
                                 {
                                     if (mbInsertOpenItemsRecord(oClientinfo, rsRecord, iOpenItemID, wfClientType.Supplier)) bRecordCreated = true;
                                 }
@@ -2610,7 +2610,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 // If no open item number starts with this detection prefix, the prefix is taken to
                 // be glued in front of the real number. It is then stripped, and the base prefix
                 // part of it is put back if needed.
-                if (!DataMethods.gbDBExistsPQ(oClientinfo, "1", sTable, "OpenItemNr like @OpenItemNr", qParamOpenItemNr, PublicEnums.wfEnumDataSources.Server))
+                if (!DataMethods.gbDBExistsPQ(oClientinfo, "1", sTable, "OpenItemNr like @OpenItemNr", qParamOpenItemNr, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     bSplitted = true;
 
@@ -2624,7 +2624,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                             qParamOpenItemNr.AddParamString("OpenItemNr", sExtendedPrefix + "%");
                             // The extended prefix is dropped if not even numbers with the base
                             // prefix exist.
-                            if (!DataMethods.gbDBExistsPQ(oClientinfo, "1", sTable, "OpenItemNr like @OpenItemNr", qParamOpenItemNr, PublicEnums.wfEnumDataSources.Server))
+                            if (!DataMethods.gbDBExistsPQ(oClientinfo, "1", sTable, "OpenItemNr like @OpenItemNr", qParamOpenItemNr, PublicEnums.wfEnumDataSources.wfDataSourceData))
                                 sExtendedPrefix = string.Empty; // kein check, wenn nicht einmal das Basis-Nummernformat in der Datenbank vorhanden ist
                         }
                     }
@@ -2651,7 +2651,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                             if (!sInvoiceNumber.StartsWith(sBaseNumberPrefix))
                             {
                                 qParamOpenItemNr.AddParamString("OpenItemNr", sInvoiceNumber);
-                                if (!DataMethods.gbDBExistsPQ(oClientinfo, "1", sTable, "OpenItemNr=@OpenItemNr", qParamOpenItemNr, PublicEnums.wfEnumDataSources.Server))
+                                if (!DataMethods.gbDBExistsPQ(oClientinfo, "1", sTable, "OpenItemNr=@OpenItemNr", qParamOpenItemNr, PublicEnums.wfEnumDataSources.wfDataSourceData))
                                 {
                                     sInvoiceNumber = sExtendedPrefix + sInvoiceNumber;
                                 }
@@ -2675,11 +2675,11 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
         }
         private static int mlGetCustomerID(ClientInfo oclientinfo, string sCustomer)
         {
-            return DataMethods.glGetDBValue(oclientinfo, "CustomerID", "tdCustomers", "CustomerNumber=" + sCustomer.gs2Sql(), 0, PublicEnums.wfEnumDataSources.Server);
+            return DataMethods.glGetDBValue(oclientinfo, "CustomerID", "tdCustomers", "CustomerNumber=" + sCustomer.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
         private static int mlGetSupplierID(ClientInfo oclientinfo, string sSupplier)
         {
-            return DataMethods.glGetDBValue(oclientinfo, "SupplierID", "tdSuppliers", sSupplier.gs2Sql() + " IN (ReferenceNumber,SupplierNumber)", 0, PublicEnums.wfEnumDataSources.Server);
+            return DataMethods.glGetDBValue(oclientinfo, "SupplierID", "tdSuppliers", sSupplier.gs2Sql() + " IN (ReferenceNumber,SupplierNumber)", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         private static string msGetOpenItemsDebt(ClientInfo oClientinfo, string sOpenItemNumbers, int lCustomerID, bool bCompleted, bool bNoOpenItemsOtherDivisions, int lDivisionNr)
@@ -2730,12 +2730,12 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
                 if (!string.IsNullOrEmpty(sOpenItem))
                 {
-                    int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", sTable, "OpenItemNr like " + sOpenItem.gs2Sql() + sCondition, 0, PublicEnums.wfEnumDataSources.Server);
+                    int lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", sTable, "OpenItemNr like " + sOpenItem.gs2Sql() + sCondition, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     // Suchen mit Prefix bei Zahl
                     if (lFind == 0 && char.IsDigit(sOpenItem[0]))
                     {
-                        lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", sTable, "OpenItemNr like " + (sPrefix + sOpenItem).gs2Sql() + sCondition, 0, PublicEnums.wfEnumDataSources.Server);
+                        lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", sTable, "OpenItemNr like " + (sPrefix + sOpenItem).gs2Sql() + sCondition, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
 
                     if (lFind > 0) sbOpenItems.Add(lFind);
@@ -2773,7 +2773,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             {
                 int FoundAt = DataTypeFunctions.glCInt(sRecognition);
                 if (FoundAt < 0)
-                    sTooltip = DataMethods.gsGetDBValue(oClientInfo, "ImportDetectionRuleDesc", "tdImportDetectionRules", "ImportDetectionRuleID=" + Math.Abs(FoundAt), "", PublicEnums.wfEnumDataSources.Server);
+                    sTooltip = DataMethods.gsGetDBValue(oClientInfo, "ImportDetectionRuleDesc", "tdImportDetectionRules", "ImportDetectionRuleID=" + Math.Abs(FoundAt), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!string.IsNullOrEmpty(BookingRecognition))
                     BookingRecognition += "; ";
                 BookingRecognition += msGetBookingRecognitionDescription(oClientInfo, FoundAt);
@@ -2874,16 +2874,16 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 if (lCustomerID != 0)
                 {
                     if (bNeg)
-                        lTemplateID = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingTemplateIDImportBankRecordDebtNeg' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.Server);
+                        lTemplateID = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingTemplateIDImportBankRecordDebtNeg' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     else
-                        lTemplateID = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingTemplateIDImportBankRecordDebt' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.Server);
+                        lTemplateID = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingTemplateIDImportBankRecordDebt' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 else if (lSupplierID != 0)
                 {
                     if (bNeg)
-                        lTemplateID = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingTemplateIDImportBankRecordCredNeg' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.Server);
+                        lTemplateID = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingTemplateIDImportBankRecordCredNeg' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     else
-                        lTemplateID = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingTemplateIDImportBankRecordCred' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.Server);
+                        lTemplateID = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingTemplateIDImportBankRecordCred' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
             }
             // vorlage gefunden
@@ -3025,7 +3025,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             // The tax key comes from the impersonal account: TaxCode first, then its suggestion.
             if (lDefaultImpersonalAccountID > 0)
             {
-                string tax = DataMethods.gsGetDBValue(oClientInfo, "coalesce(NULLIF(TaxCode,0), TaxKeySuggestion)", "tdImpersonalAccounts", "AccountID=" + lDefaultImpersonalAccountID, "", PublicEnums.wfEnumDataSources.Server);
+                string tax = DataMethods.gsGetDBValue(oClientInfo, "coalesce(NULLIF(TaxCode,0), TaxKeySuggestion)", "tdImpersonalAccounts", "AccountID=" + lDefaultImpersonalAccountID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!string.IsNullOrEmpty(tax))
                 {
                     int taxKey = DataTypeFunctions.glCInt(tax);
@@ -3068,7 +3068,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 {
                     // The record's currency is used only if it exists in tdCurrencies. Otherwise
                     // the batch currency stays.
-                    if (DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdCurrencies", "CurrUnit=@CurrUnit", new QueryParams("CurrUnit", currUnit), PublicEnums.wfEnumDataSources.Server))
+                    if (DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdCurrencies", "CurrUnit=@CurrUnit", new QueryParams("CurrUnit", currUnit), PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         sCurrUnit = currUnit;
                     }
@@ -3092,7 +3092,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 int lBookingTextID = rsRecord["BookingTextID"].lValue;
                 if (lBookingTextID != 0)
                 {
-                    sBookingText = DataMethods.gsGetDBValue(oClientInfo, "BookingText", "tdBookingTexts", "BookingTextID=" + lBookingTextID, "", PublicEnums.wfEnumDataSources.Server);
+                    sBookingText = DataMethods.gsGetDBValue(oClientInfo, "BookingText", "tdBookingTexts", "BookingTextID=" + lBookingTextID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
 
                 // Buchungstext keep
@@ -3166,7 +3166,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 }
 
                 // Defaults to 3, which books unmatched payments as a new open item.
-                int lVoucherSuggestionPosting = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingOpenItemPaymentProposalType' AND DivisionNr=" + lDivisionNr, 3, PublicEnums.wfEnumDataSources.Server);
+                int lVoucherSuggestionPosting = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingOpenItemPaymentProposalType' AND DivisionNr=" + lDivisionNr, 3, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // SessionID bestimmen
 
                 if (lSessionID == 0)
@@ -3212,13 +3212,13 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                             break;
                         case 2:
                             // Aufteilungen nur, wenn es mehr als eine relevante OP-Buchung gibt
-                            decimal cWriteoffTolerance = DataMethods.gcGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='WriteoffTolerance' AND DivisionNr=" + lDivisionNr, 0.0M, PublicEnums.wfEnumDataSources.Server);
+                            decimal cWriteoffTolerance = DataMethods.gcGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='WriteoffTolerance' AND DivisionNr=" + lDivisionNr, 0.0M, PublicEnums.wfEnumDataSources.wfDataSourceData);
                             if (cWriteoffTolerance != 0)
                             {
                                 cWriteoffTolerance = DataTypeFunctions.Abs(cWriteoffTolerance);
                             }
                             int lWaitingPeriod = 0;
-                            if (lVoucherSuggestionPosting == 4) lWaitingPeriod = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='WaitingPeriod' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.Server);
+                            if (lVoucherSuggestionPosting == 4) lWaitingPeriod = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='WaitingPeriod' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                             bool bRequireWriteoffOverPayment = false;
                             while (!rsOpenItems.EOF)
                             {
@@ -3687,7 +3687,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     break;
             }
 
-            return DataMethods.grsGetDBRecordset(oClientInfo, "m.DivisionNr,OpenItemNr,m.OpenItemID,SplitValuePayed,CashDiscount,SumInvoicedInternal,SumPayedInternal,SumCashDiscountInternal,HasSumCashDiscountable,DueDateCashDiscount1,DueDateCashDiscount2,CashDiscountDuration1,CashDiscountDuration2,CashDiscountPercentage1,CashDiscountPercentage2,SumInvoicedCashDiscountable,SumInvoiced,SumPayed,SumCashDiscount,CurrUnit", "tdBankAccountImportRecordOpenItems oi INNER JOIN " + sTable + " m ON oi.OpenItemID = m.OpenItemID", "BankRecordID=" + lBankRecordID, "", "", PublicEnums.wfEnumDataSources.Server);
+            return DataMethods.grsGetDBRecordset(oClientInfo, "m.DivisionNr,OpenItemNr,m.OpenItemID,SplitValuePayed,CashDiscount,SumInvoicedInternal,SumPayedInternal,SumCashDiscountInternal,HasSumCashDiscountable,DueDateCashDiscount1,DueDateCashDiscount2,CashDiscountDuration1,CashDiscountDuration2,CashDiscountPercentage1,CashDiscountPercentage2,SumInvoicedCashDiscountable,SumInvoiced,SumPayed,SumCashDiscount,CurrUnit", "tdBankAccountImportRecordOpenItems oi INNER JOIN " + sTable + " m ON oi.OpenItemID = m.OpenItemID", "BankRecordID=" + lBankRecordID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         private static bool mbInitTemplateValuesDebt(ClientInfo oClientInfo, SessionPos oSessionPos)
@@ -3702,7 +3702,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
         private static bool mbInitTemplateValues(ClientInfo oClientInfo, SessionPos oSessionPos, string sSetting)
         {
-            int lTemplateID = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting=" + sSetting.gs2Sql() + " AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, 0, PublicEnums.wfEnumDataSources.Server);
+            int lTemplateID = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting=" + sSetting.gs2Sql() + " AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return oSessionPos.bInitTemplateValues(oClientInfo, lTemplateID);
         }
@@ -3731,20 +3731,20 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             switch (lClientType)
             {
                 case wfClientType.Customer:
-                    if (!DataMethods.gbGetDBValue(oClientinfo, "PropertyValue", "tdImportDetectionGeneral", "PropertyName='AutoSearchCustomerAccount'", false, PublicEnums.wfEnumDataSources.Server))
+                    if (!DataMethods.gbGetDBValue(oClientinfo, "PropertyValue", "tdImportDetectionGeneral", "PropertyName='AutoSearchCustomerAccount'", false, PublicEnums.wfEnumDataSources.wfDataSourceData))
                         return true;
                     sClientIDName = "CustomerID";
                     sTable = "tdBankData";
                     break;
                 default:
-                    if (!DataMethods.gbGetDBValue(oClientinfo, "PropertyValue", "tdImportDetectionGeneral", "PropertyName='AutoSearchSupplierAccount'", false, PublicEnums.wfEnumDataSources.Server))
+                    if (!DataMethods.gbGetDBValue(oClientinfo, "PropertyValue", "tdImportDetectionGeneral", "PropertyName='AutoSearchSupplierAccount'", false, PublicEnums.wfEnumDataSources.wfDataSourceData))
                         return true;
                     sClientIDName = "SupplierID";
                     sTable = "tdBankDataS";
                     break;
             }
 
-            int lClientID = DataMethods.glGetDBValue(oClientinfo, sClientIDName, sTable, msGetScanBankDataClause(rsRecord), 0, PublicEnums.wfEnumDataSources.Server);
+            int lClientID = DataMethods.glGetDBValue(oClientinfo, sClientIDName, sTable, msGetScanBankDataClause(rsRecord), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lClientID != 0)
             {
                 string lookForeignBankAccMethod = DataTools.gsStr2Sql(((int)wfBookingRecognition.MatchedByBankData).ToString());
@@ -3784,7 +3784,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             string sClause = "BankRecordID=" + rsRecord["BankRecordID"].lValue;
 
             // kreditoren/debitoren check // OP bereits gefunden ?
-            if (DataMethods.gbDBExists(oClientinfo, "BankRecordID", "tdBankAccountImportRecordOpenItems", sClause.gsClauseAnd("OpenItemType=" + (int)lClientType), PublicEnums.wfEnumDataSources.Server))
+            if (DataMethods.gbDBExists(oClientinfo, "BankRecordID", "tdBankAccountImportRecordOpenItems", sClause.gsClauseAnd("OpenItemType=" + (int)lClientType), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 return string.Empty;
 
             int iClientID;
@@ -3817,7 +3817,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             DateTime dtBookingDate = mdtGetBookingDate(oClientinfo, rsRecord);
             // The default here is 0, which the switch maps to "no search". In mAddPosition the
             // same setting defaults to 3.
-            int lVoucherSuggestionPosting = DataMethods.glGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingOpenItemPaymentProposalType' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.Server);
+            int lVoucherSuggestionPosting = DataMethods.glGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingOpenItemPaymentProposalType' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             switch (lVoucherSuggestionPosting)
             {
@@ -3877,7 +3877,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 case (int)wfBookingOpenItemPaymentProposalType.ExactAmountWithWaitingPeriod:
                     int lWaitingPeriod = 0;
                     if (lVoucherSuggestionPosting == (int)wfBookingOpenItemPaymentProposalType.ExactAmountWithWaitingPeriod)
-                        lWaitingPeriod = DataMethods.glGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='WaitingPeriod' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.Server);
+                        lWaitingPeriod = DataMethods.glGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='WaitingPeriod' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     FastRecordset rsFastExactAmount = mfrsFindOpenItemsByCashPayed(oClientinfo, lClientType, iClientID, dtBookingDate, cValuePayedInternal, lWaitingPeriod, bNoOpenItemsOtherDivisions, lDivisionNr);
                     if (!rsFastExactAmount.EOF)
@@ -3969,7 +3969,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
             // Ordered by DueDate, so the oldest items are consumed first by the split loop in
             // msFindOpenItems.
-            return DataMethods.gfrsGetFastRecordset(oClientinfo, sExpression.sString, sTable, sClause, "", sAddClause, PublicEnums.wfEnumDataSources.Server);
+            return DataMethods.gfrsGetFastRecordset(oClientinfo, sExpression.sString, sTable, sClause, "", sAddClause, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
         }
 
@@ -4058,7 +4058,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             sExpOpenItemNr.bAppend(" END AS CashDiscountPercentage");
 
 
-            return DataMethods.gfrsGetFastRecordset(oClientinfo, sExpOpenItemNr.sString, sTable, sClause.sString, "", sOrderBy, PublicEnums.wfEnumDataSources.Server);
+            return DataMethods.gfrsGetFastRecordset(oClientinfo, sExpOpenItemNr.sString, sTable, sClause.sString, "", sOrderBy, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         private static decimal mcGetValuePayedInternal(ClientInfo oClientinfo, Recordset rsRecord, wfClientType lOpenItemType, string sCurrUnit)
@@ -4092,7 +4092,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             if (string.IsNullOrEmpty(sCurrUnit))
             {
                 string sTable = "tdBankAccountImportRecords r inner join tdBankAccountImportBatches b INNER JOIN tdBankAccounts a on a.BankAccountID= b.BankAccountID on r.BankRecordBatchID=b.BankRecordBatchID";
-                sCurrUnit = DataMethods.gsGetDBValue(oClientinfo, "a.CurrUnit", sTable, "BankRecordID=" + rsRecord["BankRecordID"].lValue, "EUR", PublicEnums.wfEnumDataSources.Server);
+                sCurrUnit = DataMethods.gsGetDBValue(oClientinfo, "a.CurrUnit", sTable, "BankRecordID=" + rsRecord["BankRecordID"].lValue, "EUR", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             return sCurrUnit;
         }
@@ -4103,7 +4103,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             if (dtBookingDate == DataTypeFunctions.dtNull)
             {
                 string sTable = "tdBankAccountImportRecords r inner join tdBankAccountImportBatches b INNER JOIN tdBankAccounts a on a.BankAccountID= b.BankAccountID on r.BankRecordBatchID=b.BankRecordBatchID";
-                dtBookingDate = DataMethods.gdtGetDBValue(oClientinfo, "b.StatementDate", sTable, "BankRecordID=" + rsRecord["BankRecordID"].lValue, new DateTime(0), PublicEnums.wfEnumDataSources.Server);
+                dtBookingDate = DataMethods.gdtGetDBValue(oClientinfo, "b.StatementDate", sTable, "BankRecordID=" + rsRecord["BankRecordID"].lValue, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // The booking date falls back to the statement date and then to the current time,
                 // so the due date comparisons always have a date.
                 if (dtBookingDate == DataTypeFunctions.dtNull) dtBookingDate = System.DateTime.Now;
@@ -4143,7 +4143,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             {
                 lDivisionNr = oClientinfo.oClientProperties.lDivisionNr;
             }
-            int lVoucherSuggestionPosting = DataMethods.glGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingOpenItemPaymentProposalType' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.Server);
+            int lVoucherSuggestionPosting = DataMethods.glGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingOpenItemPaymentProposalType' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             decimal cSplitValuePayed = 0;
             decimal cCashDiscount = 0;
             // Only the exact amount settings precompute a split amount and a discount. Every other
@@ -4155,7 +4155,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     // Wert
                     int lWaitingPeriod = 0;
                     if (lVoucherSuggestionPosting == (int)wfBookingOpenItemPaymentProposalType.ExactAmountWithWaitingPeriod)
-                        lWaitingPeriod = DataMethods.glGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='WaitingPeriod' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.Server);
+                        lWaitingPeriod = DataMethods.glGetDBValue(oClientinfo, "SettingValue", "tdTransferAccountingSettings", "Setting='WaitingPeriod' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     string sCurrUnit = msGetCurrUnit(oClientinfo, rsRecord);
                     decimal cValuePayedInternal = mcGetValuePayedInternal(oClientinfo, rsRecord, lOpenItemType, sCurrUnit);
                     // Buchungsdatum
@@ -4219,7 +4219,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     // The same match conditions as in mfrsFindOpenItemsByCashPayed, restricted to
                     // one item. If it does not match the payment, the link is still inserted, with
                     // zero split and zero discount.
-                    FastRecordset rsExactValues = DataMethods.gfrsGetFastRecordset(oClientinfo, sExpression.sString, sTable, sClause.sString, "", "", PublicEnums.wfEnumDataSources.Server);
+                    FastRecordset rsExactValues = DataMethods.gfrsGetFastRecordset(oClientinfo, sExpression.sString, sTable, sClause.sString, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!rsExactValues.EOF)
                     {
                         cSplitValuePayed = rsExactValues[0].cValue;

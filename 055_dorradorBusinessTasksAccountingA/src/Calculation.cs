@@ -73,7 +73,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 				{
 					mlIntervalCount = 60;
 					string warning = Dictionary.gsTranslate(moClientInfo, "Anzahl von Perioden auf 60 begrenzt.");
-					moClientInfo.oErrors.bAdd(0, warning, "", PublicEnums.wfEnumErrorTypes.objError, 0);
+					moClientInfo.oErrors.bAdd(0, warning, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 				}
 				return mlIntervalCount;
 			}
@@ -257,7 +257,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			string sOrderBy = "PosIndex";
 			string sColumns = "PosID, PosTypeID, MethodID, PosDescription, PaymentCondition, PosValue";
 			string sInfoGrid = "tdLiquiditySchemaPos";
-			Recordset SchemaPos = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sInfoGrid, sWhere, "", sOrderBy, PublicEnums.wfEnumDataSources.gclDatenbank);
+			Recordset SchemaPos = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sInfoGrid, sWhere, "", sOrderBy, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!SchemaPos.EOF)
 			{
 				int PosID = SchemaPos["PosID"].lValue;
@@ -337,7 +337,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			string sOrderBy = "PosIndex";
 			string sColumns = "PosID, PosTypeID, MethodID, PosDescription, PaymentCondition, PosValue";
 			string sInfoGrid = "tdLiquiditySchemaPos";
-			Recordset SchemaPos = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sInfoGrid, sWhere, "", sOrderBy, PublicEnums.wfEnumDataSources.gclDatenbank);
+			Recordset SchemaPos = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sInfoGrid, sWhere, "", sOrderBy, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!SchemaPos.EOF)
 			{
 				int PosID = SchemaPos["PosID"].lValue;
@@ -483,7 +483,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 		private static bool mbMethodExists(ClientInfo oClientInfo, int lSchemaID, int lMethodID)
 		{
 			return DataMethods.gbDBExists(oClientInfo, "1", "tdLiquiditySchemaPos",
-				"SchemaID=" + lSchemaID + " AND MethodID=" + lMethodID, PublicEnums.wfEnumDataSources.gclDatenbank);
+				"SchemaID=" + lSchemaID + " AND MethodID=" + lMethodID, PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 
 		/// <summary>
@@ -552,7 +552,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 				string sColumns = "PosID,PosDescription";
 				string sInfoGrid = "tdLiquiditySchemaPos";
 				string sWhere = "PosID IN (" + string.Join(",", ids) + ") AND SchemaID=" + lSchemaID;
-				Recordset schemaPos = DataMethods.grsGetDBRecordset(oClientinfo, sColumns, sInfoGrid, sWhere, sColumns, "", PublicEnums.wfEnumDataSources.gclDatenbank);
+				Recordset schemaPos = DataMethods.grsGetDBRecordset(oClientinfo, sColumns, sInfoGrid, sWhere, sColumns, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				while (!schemaPos.EOF)
 				{
 					string value = schemaPos["PosDescription"].sValue;
@@ -576,7 +576,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 				string sColumns = "PosID,Value";
 				string sInfoGrid = "tdLiquidityCalcValues";
 				string sWhere = "PosID IN (" + string.Join(",", ids) + ") AND ColumnIndex=" + lColumnIndex + " AND CalcID=" + lCalcID;
-				Recordset rs = DataMethods.grsGetDBRecordset(oClientinfo, sColumns, sInfoGrid, sWhere, "", "", PublicEnums.wfEnumDataSources.gclDatenbank);
+				Recordset rs = DataMethods.grsGetDBRecordset(oClientinfo, sColumns, sInfoGrid, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				while (!rs.EOF)
 				{
 					sText = StringFunctions.Replace(sText, "[" + rs["PosID"].sValue + "]", "(" + rs["Value"].cValue.ToString("#0.00##", CultureInfo.InvariantCulture) + ")", true);
@@ -608,7 +608,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			if (bAllDivisions == false)
 				divisionNr = oClientInfo.oClientProperties.lDivisionNr;
 
-			FastRecordset frsFavAccounts = DataMethods.gfrsGetFastRecordset( oClientInfo, sUniqueFields, sInfoGrid, sWhere, "", "", PublicEnums.wfEnumDataSources.gclDatenbank );
+			FastRecordset frsFavAccounts = DataMethods.gfrsGetFastRecordset( oClientInfo, sUniqueFields, sInfoGrid, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData );
 
 			while (!frsFavAccounts.EOF)
 			{

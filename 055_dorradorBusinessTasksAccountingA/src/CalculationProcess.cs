@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             string sTable = "tdLiquiditySchemaPos";
             string sKeyfield = "PosID";
             string sOrderbySQL = "PosIndex";
-            FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, sKeyfield, sTable, sCond, "", sOrderbySQL, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.oeDBServer);
+            FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, sKeyfield, sTable, sCond, "", sOrderbySQL, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             System.Text.StringBuilder sbList = new System.Text.StringBuilder();
             while (!frs.EOF)
             {
@@ -94,7 +94,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
                     string sSelList = "PosID, PosTypeID, MethodID, ";
                     sSelList += "PosDescription, PaymentCondition, PosValue";
                     string sTable = "tdLiquiditySchemaPos";
-                    Recordset rec = DataMethods.grsGetDBRecordset(oClientInfo, sSelList, sTable, sCond, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.oeDBServer);
+                    Recordset rec = DataMethods.grsGetDBRecordset(oClientInfo, sSelList, sTable, sCond, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!rec.EOF)
                     {
                         int lPosID = rec["PosID"].lValue;

@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             int lYear = dtDateFrom.Year;
             // Contracts ending on or before 1 January of that year are left out.
             string sCond = "Active=-1 AND (EndDate IS NULL OR EndDate>" + DataTools.gsDate2Sql(DataTypeFunctions.DateSerial(lYear, 1, 1)) + ")";
-            var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "ContractID,StartDate", "tdSalesOrderContracts", sCond, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.oeDBServer);
+            var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "ContractID,StartDate", "tdSalesOrderContracts", sCond, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             decimal cValue = 0;
             if (!frs.EOF)
             {

@@ -37,7 +37,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             if (dtDateFrom != DateTime.MinValue) sClause = sClause.gsClauseAnd(sDateTableField + ">=" + DataTools.gsDate2Sql(dtDateFrom));
             sClause = sClause.gsClauseAnd(sDateTableField + "<" + DataTools.gsDate2Sql(dtDateTo));
 
-            return DataMethods.gcGetDBValue(oClientInfo, sField, fsTables.sString, sClause, decimal.Zero, PublicEnums.wfEnumDataSources.wfDatabase);
+            return DataMethods.gcGetDBValue(oClientInfo, sField, fsTables.sString, sClause, decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         #endregion // Public Methods 

@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             sClause = sClause.gsClauseAnd(sDateTableField + "<" + DataTools.gsDate2Sql(dtDateTo));
 
             FastRecordset frsBooking = DataMethods.gfrsGetFastRecordset(oClientInfo, sField, fsTables.sString,
-                sbClause.sString.gsClauseAnd(sClause), "so.OrderID", "", PublicEnums.wfEnumDataSources.wfDatabase);
+                sbClause.sString.gsClauseAnd(sClause), "so.OrderID", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             Decimal dcValue = decimal.Zero;
 
@@ -93,13 +93,13 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
                     sWhere += ")";
 
                     Decimal dcDeliveryNoteValue = DataMethods.gcGetDBValue(oClientInfo, "SUM(sop.InternalTurnover)", "tdSalesOrders o INNER JOIN tdSalesOrderTypes t ON o.OrderType=t.OrderType INNER JOIN tdSalesOrderPos sop ON o.OrderID = sop.OrderID",
-                        sWhere, decimal.Zero, PublicEnums.wfEnumDataSources.wfDatabase);
+                        sWhere, decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (dcDeliveryNoteValue != decimal.Zero)
                     {
                         // A zero order total leaves the coefficient at 1 and so avoids a division
                         // by zero.
-                        Decimal dcOrderSum = DataMethods.gcGetDBValue(oClientInfo, "SUM(InternalTurnover)", "tdSalesOrderPos", "OrderID=" + lOrderID.ToString(), decimal.Zero, PublicEnums.wfEnumDataSources.wfDatabase);
+                        Decimal dcOrderSum = DataMethods.gcGetDBValue(oClientInfo, "SUM(InternalTurnover)", "tdSalesOrderPos", "OrderID=" + lOrderID.ToString(), decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (dcOrderSum != decimal.Zero)
                         {
                             // Open share is 1 minus the referenced value over the order total.
@@ -165,7 +165,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             sbClause.bAppend(DataTools.gsDate2Sql(oParameter.EndDate));
 
             FastRecordset frsBooking = DataMethods.gfrsGetFastRecordset(oClientInfo, sField, fsTables.sString,
-                sbClause.sString, sField, "", PublicEnums.wfEnumDataSources.wfDatabase);
+                sbClause.sString, sField, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sbClause = null;
 
@@ -184,7 +184,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
                     sWhere += ")";
 
                     FastRecordset frsOrdersReferenced = DataMethods.gfrsGetFastRecordset(oClientInfo, "OrderID", "tdSalesOrders o INNER JOIN tdSalesOrderTypes t ON o.OrderType=t.OrderType",
-                        sWhere, "", "", PublicEnums.wfEnumDataSources.wfDatabase);
+                        sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!frsOrdersReferenced.EOF)
                     {

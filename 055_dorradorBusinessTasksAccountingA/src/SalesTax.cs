@@ -30,10 +30,10 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             String sField2 = "SUM(CASE WHEN CreditAmountInternal IS NULL THEN - jt.TaxAmountInternal ELSE jt.TaxAmountInternal END)";
 
             Decimal dcValue = DataMethods.gcGetDBValue(oClientInfo, sField, sTables,
-                                sClause.gsClauseAnd("jt.PrePayment=0 AND jt.TaxKey>0 AND jt.TaxType=1"), decimal.Zero, PublicEnums.wfEnumDataSources.wfDatabase);
+                                sClause.gsClauseAnd("jt.PrePayment=0 AND jt.TaxKey>0 AND jt.TaxType=1"), decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             Decimal dcValue1 = DataMethods.gcGetDBValue(oClientInfo, sField2, sTables,
-                                sClause.gsClauseAnd("jt.PrePayment=0 AND jt.TaxKey>0 AND jt.TaxType=2"), decimal.Zero, PublicEnums.wfEnumDataSources.wfDatabase);
+                                sClause.gsClauseAnd("jt.PrePayment=0 AND jt.TaxKey>0 AND jt.TaxType=2"), decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sTables = "tdBookingJournalPos j INNER JOIN tdTaxKeys tk ON j.OpenItemTaxKey=tk.TaxKey LEFT JOIN tdImpersonalAccounts i on j.ContraAccountType=1 AND j.ContraAccountID=i.AccountID";
             sField = "SUM(j.CreditAmountInternal)";
@@ -44,8 +44,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             // account balance below.
             String sClauseSurcharge = sClause.gsClauseAnd("ISNULL(i.VATType,0)=0 AND j.OpenItemTaxKey>0 AND j.JournalPosType IN (8,10)"); //Aufschlag
 
-            dcValue += DataMethods.gcGetDBValue(oClientInfo, sField, sTables, sClauseSurcharge, decimal.Zero, PublicEnums.wfEnumDataSources.wfDatabase);
-            dcValue1 += DataMethods.gcGetDBValue(oClientInfo, sField2, sTables, sClauseSurcharge, decimal.Zero, PublicEnums.wfEnumDataSources.wfDatabase);
+            dcValue += DataMethods.gcGetDBValue(oClientInfo, sField, sTables, sClauseSurcharge, decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            dcValue1 += DataMethods.gcGetDBValue(oClientInfo, sField2, sTables, sClauseSurcharge, decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
 
@@ -55,7 +55,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             sField = "SUM(ISNULL(j.CreditAmountInternal,0)-ISNULL(j.DebitAmountInternal,0)-ISNULL(j.BalanceCarryInternal,0))";
 
             Decimal dcValueOld = DataMethods.gcGetDBValue(oClientInfo, sField, sTables,
-                                sClause.gsClauseAnd("i.VATType<>0"), decimal.Zero, PublicEnums.wfEnumDataSources.wfDatabase);
+                                sClause.gsClauseAnd("i.VATType<>0"), decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
                                 
 
             // Result is type 1 tax minus type 2 tax minus the VAT account balance.

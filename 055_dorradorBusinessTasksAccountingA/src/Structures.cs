@@ -133,7 +133,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 				sWhere = DataTools.gsClauseAnd(sWhere, "Date>=" + DataTools.gsDate2Sql(dtDateFrom));
 			sWhere = DataTools.gsClauseAnd(sWhere, "Date<" + DataTools.gsDate2Sql(dtDateTo));
 
-			return DataMethods.gcGetDBValue(oClientInfo, field, tables, sWhere, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfeSQLServer);
+			return DataMethods.gcGetDBValue(oClientInfo, field, tables, sWhere, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 
 		public static bool gbUpdateManualValue(ClientInfo oClientInfo, int lCalcID, int lPosID, int lCount, decimal cValue)
@@ -142,7 +142,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			var tables = "tdLiquidityCalculations";
 			var where = "CalcID=" + lCalcID;
 
-			var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, fields, tables, where, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfeSQLServer);
+			var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, fields, tables, where, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (!frs.EOF)
 			{
@@ -191,7 +191,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			var tables = "tdLiquidityCalculations";
 			var where = "CalcID=" + lCalcID;
 
-			var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, fields, tables, where, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfeSQLServer);
+			var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, fields, tables, where, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (!frs.EOF)
 			{
@@ -249,7 +249,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 
 			string sWhere = "ID=" + oParameter.MethodID;
 
-			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, tables, sWhere, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfeSQLServer);
+			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, tables, sWhere, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (!rs.EOF)
 			{
@@ -406,7 +406,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			if (calcNetValues)
 			{
 				decimal value = 0;
-				var rs = DataMethods.grsGetDBRecordset(oClientInfo, field, tables, sWhere, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfeSQLServer);
+				var rs = DataMethods.grsGetDBRecordset(oClientInfo, field, tables, sWhere, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				while (!rs.EOF)
 				{
 					decimal grossTotal = rs[2].cValue;
@@ -431,7 +431,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			else
 			{
 				return DataMethods.gcGetDBValue(oClientInfo, field, tables, sWhere, 0,
-					dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfeSQLServer);
+					dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			}
 		}
 	}
@@ -480,7 +480,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 				sWhere = sWhere.gsClauseAnd(dueDate + ">=" + DataTools.gsDate2Sql(dtDateFrom));
 			sWhere = sWhere.gsClauseAnd(dueDate + "<" + DataTools.gsDate2Sql(dtDateTo));
 
-			return DataMethods.gcGetDBValue(oClientInfo, field, Table, sWhere, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfeSQLServer);
+			return DataMethods.gcGetDBValue(oClientInfo, field, Table, sWhere, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 	}
 
@@ -535,7 +535,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             sWhere.bAppend("<");
             sWhere.bAppend(DataTools.gsDate2Sql(dtDateTo));
 
-			return DataMethods.gcGetDBValue(oClientInfo, sField, sTables.sString, sWhere.sString, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfeSQLServer);
+			return DataMethods.gcGetDBValue(oClientInfo, sField, sTables.sString, sWhere.sString, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 	}
 
@@ -596,7 +596,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			sWhere += ")";
 
 			decimal value = 0;
-			var rs = DataMethods.grsGetDBRecordset(oClientInfo, fields.sString, sTables, sWhere, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfeSQLServer);
+			var rs = DataMethods.grsGetDBRecordset(oClientInfo, fields.sString, sTables, sWhere, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rs.EOF)
 			{
 				var iStartPeriod = rs["StartPeriod"].lValue;
@@ -804,7 +804,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			sWhere = DataTools.gsClauseAnd(sWhere, "pp.DeliveryDate<" + DataTools.gsDate2Sql(dtDateTo));
 
 			string sCurrUnit = Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod);
-			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfeSQLServer);
+			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			decimal cValue = 0;
 			while (!rs.EOF)
 			{

@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             if (dtDateFrom != DateTime.MinValue) clause = clause.gsClauseAnd(sDateTableField + ">=" + DataTools.gsDate2Sql(dtDateFrom));
             clause = clause.gsClauseAnd(sDateTableField + "<" + DataTools.gsDate2Sql(dtDateTo));
 
-            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, tables.ToString(), clause, "", "", PublicEnums.wfEnumDataSources.wfDatabase);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, tables.ToString(), clause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             String sCurrency = Currencies.gsCurrUnitInternal(oClientInfo, -1);
             Decimal dcValue = decimal.Zero;

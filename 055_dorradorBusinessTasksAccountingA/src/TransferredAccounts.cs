@@ -40,7 +40,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             if (dtDateFrom != DateTime.MinValue) sClause = sClause.gsClauseAnd(sDateTableField + ">=" + DataTools.gsDate2Sql(dtDateFrom));
             sClause = sClause.gsClauseAnd(sDateTableField + "<" + DataTools.gsDate2Sql(dtDateTo));
 
-            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, fsTables.sString, sClause, "", "", PublicEnums.wfEnumDataSources.wfDatabase);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, fsTables.sString, sClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             String sCurrency = Currencies.gsCurrUnitInternal(oClientInfo, -1);
 

@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 
 			sOutputContent = new BinMemoryStream();
 
-			sBLZ = DataMethods.gsGetDBValue(oClientInfo, "BankNumber", "tdBankAccounts","BankAccountID="+oDyn.get_lProp("BankAccountID", 0), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.EnterpriseDB); 
+			sBLZ = DataMethods.gsGetDBValue(oClientInfo, "BankNumber", "tdBankAccounts","BankAccountID="+oDyn.get_lProp("BankAccountID", 0), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); 
 			sBLZ = StringFunctions.Replace(sBLZ, " ", "");
 			// The sender bank code must be exactly 8 characters once spaces are removed.
 			if (StringFunctions.Len(sBLZ)!=8)
@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 				return;
 			}				
 			
-			sKto = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdBankAccounts","BankAccountID="+oDyn.get_lProp("BankAccountID", 0), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.EnterpriseDB); 
+			sKto = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdBankAccounts","BankAccountID="+oDyn.get_lProp("BankAccountID", 0), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); 
 			sKto = StringFunctions.Replace(sKto, " ", "");			
 			if(StringFunctions.Len(sKto)<1)
 			{
@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 			// above.
 			dtToday = DateTime.Today;
 		
-			sBatchNumber = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentBatches", "BatchID="+lBatchID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.EnterpriseDB); 	
+			sBatchNumber = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentBatches", "BatchID="+lBatchID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); 	
 			// Padded to 10 for its own width; later stripped and shortened to become the file
 			// name.
 			sBatchNumber = StringFunctions.Left(sBatchNumber+"         ", 10);
@@ -136,17 +136,17 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 			lPosCountBLZ = 0;
 			lPosCountRechSum = 0;
 
-			grsPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPaymentDebtBatchPos","BatchID="+lBatchID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.EnterpriseDB); 
+			grsPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPaymentDebtBatchPos","BatchID="+lBatchID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); 
 			while (!grsPos.EOF) 
 			{
 								
 				sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "c.CustomerNumber", 
 					" tdCustomers c " +
 					" INNER JOIN tdOpenItemsDebtMain o ON o.CustomerID=c.CustomerID ", 
-					"o.OpenItemID="+grsPos["OpenItemID"].lValue, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.EnterpriseDB); 
+					"o.OpenItemID="+grsPos["OpenItemID"].lValue, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); 
 				
 				grsCustomerBank = DataMethods.grsGetDBRecordset(oClientInfo, "BankNumber,BankAccountNumber,BankAccountOwner", "tdBankData","BankDataID="+grsPos["CustomerBankID"].lValue, 
-						"", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.EnterpriseDB); 
+						"", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); 
 				// The whole batch stops at the first item that has no customer bank record.
 				if (grsCustomerBank.EOF) 
 				{
@@ -164,7 +164,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 					"tdAddresses a" +
 					" INNER JOIN tdCustomers c ON a.AddressID=c.AddressID  " +
 					" INNER JOIN tdOpenItemsDebtMain o ON o.CustomerID=c.CustomerID ", 
-					"o.OpenItemID="+grsPos["OpenItemID"].lValue, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.EnterpriseDB); 
+					"o.OpenItemID="+grsPos["OpenItemID"].lValue, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); 
 				sNameCust = msConvertName(oClientInfo, sNameCust);
 				
 				if (sNameCust.bIsNullOrEmpty())
@@ -200,7 +200,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 				sKtoCust = StringFunctions.Right("0000000000"+sKtoCust, 10); 
 				
 				sText = grsPos["PaymentDesc"].sValue;
-				if (sText.bIsNullOrEmpty()) sText = DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain","OpenItemID="+grsPos["OpenItemID"].lValue, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.EnterpriseDB);
+				if (sText.bIsNullOrEmpty()) sText = DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain","OpenItemID="+grsPos["OpenItemID"].lValue, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
 				if (grsPos["CurrUnit"].sValue != "EUR")
 				{
@@ -295,7 +295,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 			// match the ones read there.
 			sReportData.bAppend("<OutputReportData>"+StringFunctions.vbCrLf());
 			sReportData.bAppend("<BatchNumber>");
-			sReportData.bAppend(DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentDebtBatches", sFilterPosCustomer, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.EnterpriseDB)); 
+			sReportData.bAppend(DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentDebtBatches", sFilterPosCustomer, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)); 
 			sReportData.bAppend("</BatchNumber>"+StringFunctions.vbCrLf());
 			sReportData.bAppend("<BookingDate>");
 			sReportData.bAppend(dtToday.ToString("ddMMyy"));

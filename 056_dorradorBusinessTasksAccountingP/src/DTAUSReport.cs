@@ -50,7 +50,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
          // A missing or non-numeric batch ID gives 0, which matches no batch, so an empty
          // recordset is returned.
          lBatchID = mlGetBatchID(oClientInfo, sParams);
-         rsData = DataMethods.grsGetDBRecordset(oClientInfo, "OutputReportData", "tdPaymentBatches", "BatchID=" + lBatchID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.MeDSysData);
+         rsData = DataMethods.grsGetDBRecordset(oClientInfo, "OutputReportData", "tdPaymentBatches", "BatchID=" + lBatchID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (!rsData.EOF)
          {
             decimal cSumEUR;
@@ -96,7 +96,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 				return 0;
 			}
          else {	// Überprüfung ob es zum Datensatz auch Daten gibt; erst dann eine Seite zurückgeben
-            string sOutput = DataMethods.gsGetDBValue(oClientInfo, "OutputReportData", "tdPaymentBatches", "BatchID=" + lBatchID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.MeDSysData);
+            string sOutput = DataMethods.gsGetDBValue(oClientInfo, "OutputReportData", "tdPaymentBatches", "BatchID=" + lBatchID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (sOutput.bIsNullOrEmpty())
 					return 0;
 				else

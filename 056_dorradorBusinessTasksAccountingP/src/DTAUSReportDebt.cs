@@ -49,7 +49,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 			int lBatchID;
 			
 			lBatchID = mlGetBatchID(oClientInfo, sParams);
-			grsGetRptBody = DataMethods.grsGetDBRecordset(oClientInfo,"OutputReportData" ,"tdPaymentDebtBatches","BatchID="+lBatchID,"","", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.EnterpriseDB);
+			grsGetRptBody = DataMethods.grsGetDBRecordset(oClientInfo,"OutputReportData" ,"tdPaymentDebtBatches","BatchID="+lBatchID,"","", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			if (!grsGetRptBody.EOF)
 			{
@@ -100,7 +100,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 			}
 			else
 			{
-				sVal = DataMethods.gsGetDBValue(oClientInfo, "OutputReportData" ,"tdPaymentDebtBatches","BatchID="+lBatchID,"", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.EnterpriseDB);
+				sVal = DataMethods.gsGetDBValue(oClientInfo, "OutputReportData" ,"tdPaymentDebtBatches","BatchID="+lBatchID,"", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (sVal.bIsNullOrEmpty())
 				{
 					return 0;

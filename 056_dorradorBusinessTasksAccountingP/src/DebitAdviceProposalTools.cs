@@ -60,12 +60,12 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 // batches are refused before any transaction is opened.
                 if (!DataMethods.gbDBExists(oClientInfo, "BatchState", "tdDebitAdviceBatches", "(BatchState=" + DataTypeFunctions.glCInt(PublicEnums.wfEnumBatchStates.Created).ToString() + " OR BatchState=" + DataTypeFunctions.glCInt(PublicEnums.wfEnumBatchStates.WithErrors).ToString() + ") AND BatchID=" + lBatchID.ToString()))
                 {
-                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Vorschlag kann nicht gelöscht werden: ungültiger Status zum Löschen"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.sError, 0);
+                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Vorschlag kann nicht gelöscht werden: ungültiger Status zum Löschen"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
                 if (!oClientInfo.oDataConn.gbBeginTrans(oClientInfo))
                 {
-                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Öffnen der Transaktion"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.sError, 0);
+                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Öffnen der Transaktion"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
                 // The positions are deleted before their batch, inside one transaction, so no
@@ -629,7 +629,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                         string BankNumber = StringFunctions.Replace(rsBank["BankNumber"].sValue, " ", "", true);
                         if (BankNumber.bIsNotNullOrEmpty())
                         {
-                            if (!DataMethods.gbDBExists(oClientInfo, "BankNumber", "tsBankNumbers", "BankNumber=" + DataTools.gsStr2Sql(BankNumber), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DBSystemData))
+                            if (!DataMethods.gbDBExists(oClientInfo, "BankNumber", "tsBankNumbers", "BankNumber=" + DataTools.gsStr2Sql(BankNumber), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                                 sErrorText += Dictionary.gsTranslate(oClientInfo, "Hinweis: Bankleitzahl ist unbekannt") + ";";
                         }
                     }

@@ -84,7 +84,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 		{
 			// The setting name is escaped for SQL and the lookup is scoped to the current
 			// division, so each division keeps its own values.
-			return DataMethods.gsGetDBValue(oClientInfo, "BaseDataValue", "tdPaymentDebtBaseData", "DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr + " AND BaseDataName=" + DataTools.gsStr2Sql(sBaseDataName), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.EnterpriseDB); 
+			return DataMethods.gsGetDBValue(oClientInfo, "BaseDataValue", "tdPaymentDebtBaseData", "DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr + " AND BaseDataName=" + DataTools.gsStr2Sql(sBaseDataName), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); 
 				
 		}
 

@@ -77,7 +77,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 				
 					if (!oClientInfo.oDataConn.gbBeginTrans(oClientInfo))
 					{
-						oClientInfo.oErrors.bAdd(0,Dictionary.gsTranslate(oClientInfo, "Fehler beim Öffnen der Transaktion"),"",dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.ewErrSimpleDialog);
+						oClientInfo.oErrors.bAdd(0,Dictionary.gsTranslate(oClientInfo, "Fehler beim Öffnen der Transaktion"),"",dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 						return false;
 					}
 
@@ -89,7 +89,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 				}
 				else
 				{
-					oClientInfo.oErrors.bAdd(0,Dictionary.gsTranslate(oClientInfo, "Vorschlag kann nicht gelöscht werden: ungültiger Status zum Löschen"),"", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.ewErrSimpleDialog);
+					oClientInfo.oErrors.bAdd(0,Dictionary.gsTranslate(oClientInfo, "Vorschlag kann nicht gelöscht werden: ungültiger Status zum Löschen"),"", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 					return false;
 				}
 			}

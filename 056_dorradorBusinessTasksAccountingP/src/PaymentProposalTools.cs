@@ -60,11 +60,11 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             {
                 // Only batches in state Created or WithErrors can be deleted. Booked or executed
                 // batches are refused with an error message.
-                if (DataMethods.gbDBExists(oClientInfo, "BatchState", "tdPaymentBatches", "(BatchState=" + DataTypeFunctions.glCInt(PublicEnums.wfEnumBatchStates.Created) + " OR BatchState=" + DataTypeFunctions.glCInt(PublicEnums.wfEnumBatchStates.WithErrors) + ") AND BatchID=" + lBatchID, Sys.Data.PublicEnums.wfEnumDataSources.Database))
+                if (DataMethods.gbDBExists(oClientInfo, "BatchState", "tdPaymentBatches", "(BatchState=" + DataTypeFunctions.glCInt(PublicEnums.wfEnumBatchStates.Created) + " OR BatchState=" + DataTypeFunctions.glCInt(PublicEnums.wfEnumBatchStates.WithErrors) + ") AND BatchID=" + lBatchID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     if (!oClientInfo.oDataConn.gbBeginTrans(oClientInfo))
                     {
-                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Öffnen der Transaktion"), "", Sys.Data.PublicEnums.wfEnumErrorTypes.Normal, 0);
+                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Öffnen der Transaktion"), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         return false;
                     }
 
@@ -80,7 +80,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 else
                 {
 
-                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Vorschlag kann nicht gelöscht werden: ungültiger Status zum Löschen"), "", Sys.Data.PublicEnums.wfEnumErrorTypes.Normal, 0);
+                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Vorschlag kann nicht gelöscht werden: ungültiger Status zum Löschen"), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
             }
@@ -108,7 +108,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
         {
             // Looks up the supplier bank data flagged with BankCollection=-1. The result is 0 when
             // there is none.
-            int lBankID = DataMethods.glGetDBValue(oClientInfo, "BankDataID", "tdBankDataS", "BankCollection=-1 AND SupplierID=" + lSupplierID, 0, Sys.Data.PublicEnums.wfEnumDataSources.Database);
+            int lBankID = DataMethods.glGetDBValue(oClientInfo, "BankDataID", "tdBankDataS", "BankCollection=-1 AND SupplierID=" + lSupplierID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return lBankID;
         }
 
@@ -133,7 +133,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 
                 // An open item is added to a batch at most once. For a duplicate nothing is
                 // inserted and 0 is returned, which callers see as failure.
-                if (!DataMethods.gbDBExists(oClientInfo, "PosID", "tdPaymentBatchPos", "BatchID=" + lBatchID + " AND OpenItemID=" + lOpenItemID, Sys.Data.PublicEnums.wfEnumDataSources.Database))
+                if (!DataMethods.gbDBExists(oClientInfo, "PosID", "tdPaymentBatchPos", "BatchID=" + lBatchID + " AND OpenItemID=" + lOpenItemID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     lPosID = RecordID.glGetNextRecordID(oClientInfo, "tdPaymentBatchPos");
 
@@ -146,8 +146,8 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 
                     // A payment block on either the supplier or the open item adds the position
                     // with the DoNotProcess flag rather than rejecting it.
-                    bool bNoProc = DataMethods.gbGetDBValue(oClientInfo, "IsPaymentBlocked", "tdSuppliers", "SupplierID=" + lSupplierID, false, Sys.Data.PublicEnums.wfEnumDataSources.Database)
-                       || DataMethods.gbGetDBValue(oClientInfo, "PaymentBlocked", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, false, Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                    bool bNoProc = DataMethods.gbGetDBValue(oClientInfo, "IsPaymentBlocked", "tdSuppliers", "SupplierID=" + lSupplierID, false, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+                       || DataMethods.gbGetDBValue(oClientInfo, "PaymentBlocked", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, false, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     PublicEnums.wfEnumBatchPosProcessFlags oPosFlag;
                     if (bNoProc)
@@ -398,7 +398,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             try
             {
                 // Einträge in DB ablegen
-                if (lBatchID > 0 && DataMethods.gbDBExists(oClientInfo, "BatchID", "tdPaymentBatches", "BatchID=" + lBatchID, Sys.Data.PublicEnums.wfEnumDataSources.Database))
+                if (lBatchID > 0 && DataMethods.gbDBExists(oClientInfo, "BatchID", "tdPaymentBatches", "BatchID=" + lBatchID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                     bUpdateDynamicObject(oClientInfo, oBatchData, "BatchID=" + lBatchID, "tdPaymentBatches");
                 else
                 {
@@ -451,7 +451,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             try
             {
                 // batchpos Eintrag in DB  ablegen 
-                if (lBatchPosID > 0 && DataMethods.gbDBExists(oClientInfo, "PosID", "tdPaymentBatchPos", "PosID=" + lBatchPosID, Sys.Data.PublicEnums.wfEnumDataSources.Database))
+                if (lBatchPosID > 0 && DataMethods.gbDBExists(oClientInfo, "PosID", "tdPaymentBatchPos", "PosID=" + lBatchPosID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                     bUpdateDynamicObject(oClientInfo, oBatchPosData, "PosID=" + lBatchPosID, "tdPaymentBatchPos");
                 else
                 {

@@ -41,7 +41,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                     // even when the batch has several due dates.
                     DateTime dtDueDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(DueDate)",
                       "tdPaymentBatches pb INNER JOIN tdpaymentbatchpos pbp ON pb.BatchID=pbp.BatchID",
-                      "PosID=" + lSumPosID.ToString(), DateTime.MinValue, wfEnumDataSources.wfViewStubConfigured);
+                      "PosID=" + lSumPosID.ToString(), DateTime.MinValue, wfEnumDataSources.wfDataSourceData);
 
                     // DateTime.MinValue is the default of the lookup, meaning no row was found;
                     // the placeholder then stays in the text as it is.
@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 {
                     DateTime dtDueDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(DueDate)",
                       "tdPaymentDebtBatches pb INNER JOIN tdpaymentDebtbatchpos pbp ON pb.BatchID=pbp.BatchID",
-                      "PosID=" + lSumPosID.ToString(), DateTime.MinValue, wfEnumDataSources.wfViewStubConfigured);
+                      "PosID=" + lSumPosID.ToString(), DateTime.MinValue, wfEnumDataSources.wfDataSourceData);
 
                     if (dtDueDate > DateTime.MinValue)
                         sTextTemplate = StringFunctions.Replace(sTextTemplate, "$DueDate$", dtDueDate.ToShortDateString(), false);
@@ -93,7 +93,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 {
                     DateTime dtDueDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(DueDate)",
                       "tdDebitAdviceBatches pb INNER JOIN tdDebitAdvicebatchpos pbp ON pb.BatchID=pbp.BatchID",
-                      "PosID=" + lSumPosID.ToString(), DateTime.MinValue, wfEnumDataSources.wfViewStubConfigured);
+                      "PosID=" + lSumPosID.ToString(), DateTime.MinValue, wfEnumDataSources.wfDataSourceData);
 
                     if (dtDueDate > DateTime.MinValue)
                         sTextTemplate = StringFunctions.Replace(sTextTemplate, "$DueDate$", dtDueDate.ToShortDateString(), false);
@@ -121,7 +121,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             string sOrderBy = "OpenItemNr,InitialDate";
 
             return DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTable, sWhere, string.Empty, sOrderBy,
-                                                 wfEnumDataSources.wfViewStubConfigured);
+                                                 wfEnumDataSources.wfDataSourceData);
         }
         /// <summary>
         /// Loads the debit advice rows for one sum position together with that position itself,
@@ -140,7 +140,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             string sOrderBy = "OpenItemNr,InitialDate";
 
             return DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTable, sWhere, string.Empty, sOrderBy,
-                                                 wfEnumDataSources.wfViewStubConfigured);
+                                                 wfEnumDataSources.wfDataSourceData);
         }
         /// <summary>
         /// Loads the supplier payment rows for one sum position, joined to the creditor open items;
@@ -159,7 +159,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             string sOrderBy = "OpenItemNr,InitialDate";
 
             return DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTable, sWhere, string.Empty, sOrderBy,
-                                                 wfEnumDataSources.wfViewStubConfigured);
+                                                 wfEnumDataSources.wfDataSourceData);
         }
         /// <summary>
         /// Builds an HTML table with one row per open item and a total row; it returns an empty

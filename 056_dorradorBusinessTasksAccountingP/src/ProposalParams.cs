@@ -292,7 +292,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
         public ProposalParams(ClientInfo oClientInfo, int lBatchID)
         {
             string sParams = DataMethods.gsGetDBValue(oClientInfo, "ProposalParams", "tdPaymentBatches", "BatchID=" + lBatchID.ToString(), "",
-                                                        wfEnumDataSources.wfViewStubConfigured);
+                                                        wfEnumDataSources.wfDataSourceData);
             mbValid = true;
             if (sParams.Length > 0)
                 InitValues(oClientInfo, sParams);

@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
 			bool bIgnoreErrors = oDyn.get_bProp("IgnoreErrors", false);
 			int iSEPAAdviceType = oDyn.get_lProp("SEPAAdviceType", 0);
 
-			string sIBAN = DataMethods.gsGetDBValue(oClientInfo, "IBAN", "tdBankAccounts", "BankAccountID="+oDyn.get_lProp("BankAccountID", 0).ToString(), "", PublicEnums.wfEnumDataSources.gciDB);
+			string sIBAN = DataMethods.gsGetDBValue(oClientInfo, "IBAN", "tdBankAccounts", "BankAccountID="+oDyn.get_lProp("BankAccountID", 0).ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if(!SEPATools.gbCheckIBAN(sIBAN))
 			{
 				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "SEPA: Die IBAN ist nicht korrekt angegeben (Prüfziffern)."));
@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
             }
             else
             {
-                sBIC = DataMethods.gsGetDBValue(oClientInfo, "BIC", "tdBankAccounts", "BankAccountID=" + oDyn.get_lProp("BankAccountID", 0).ToString(), "", PublicEnums.wfEnumDataSources.gciDB);
+                sBIC = DataMethods.gsGetDBValue(oClientInfo, "BIC", "tdBankAccounts", "BankAccountID=" + oDyn.get_lProp("BankAccountID", 0).ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (!SEPATools.gbCheckBIC(sBIC))
                 {
@@ -110,7 +110,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
 			}
 
 			
-			string sBankXSD = DataMethods.gsGetDBValue(oClientInfo, "BankXSD2", "tdBankAccounts", "BankAccountID="+oDyn.get_lProp("BankAccountID", 0).ToString(), "", PublicEnums.wfEnumDataSources.gciDB);
+			string sBankXSD = DataMethods.gsGetDBValue(oClientInfo, "BankXSD2", "tdBankAccounts", "BankAccountID="+oDyn.get_lProp("BankAccountID", 0).ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// The default date counts as not set and fails the date check below.
 			DateTime dtBookingDate = oDyn.get_dtProp("BookingDate", new DateTime(0));
 
@@ -127,7 +127,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
 
 			// Batchnummer
 			string sBatchFilter = "BatchID=" + lBatchID;
-			string sBatchNumber = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdDebitAdviceBatches", sBatchFilter, "", PublicEnums.wfEnumDataSources.gciDB);
+			string sBatchNumber = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdDebitAdviceBatches", sBatchFilter, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			sKonfipayOBC = SEPATools.getSenderName(oClientInfo, oDyn.get_lProp("BankAccountID", 0));
             oAdvices.setAdviceSender(sKonfipayOBC, sIBAN, sBIC, sCI);
@@ -160,9 +160,9 @@ INNER JOIN tdCustomers s ON m.CustomerID=s.CustomerID";
 			// are next to each other. Merging only compares each row with the current sum
 			// position.
 			string sOrderBy = "p.CustomerBankID,p.CurrUnit";
-			Recordset rsDebitAdviceBatchPos = DataMethods.grsGetDBRecordset(oClientInfo, sSelect, sJoinExpr, sBatchFilter, "", sOrderBy, PublicEnums.wfEnumDataSources.gciDB);
+			Recordset rsDebitAdviceBatchPos = DataMethods.grsGetDBRecordset(oClientInfo, sSelect, sJoinExpr, sBatchFilter, "", sOrderBy, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-			string sPaymentBaseDesc = DataMethods.gsGetDBValue(oClientInfo, "BaseDataValue", "tdDebitAdviceBaseData", "BaseDataName='DebitAdviceDesc' AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, "", PublicEnums.wfEnumDataSources.gciDB);
+			string sPaymentBaseDesc = DataMethods.gsGetDBValue(oClientInfo, "BaseDataValue", "tdDebitAdviceBaseData", "BaseDataName='DebitAdviceDesc' AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			int lCombineOpenItems = oDyn.get_lProp("CombineOpenItems", 0);
 			// Merging needs at least two rows. With a single row, the row is added directly, and
@@ -369,7 +369,7 @@ INNER JOIN tdCustomers s ON m.CustomerID=s.CustomerID";
 			}
 
             DateTime dtSettlementDate;
-			dtSettlementDate = DataMethods.gdtGetDBValue(oClientInfo, "DueDate", "tdDebitAdviceBatches", sBatchFilter, new DateTime(0), PublicEnums.wfEnumDataSources.gciDB);
+			dtSettlementDate = DataMethods.gdtGetDBValue(oClientInfo, "DueDate", "tdDebitAdviceBatches", sBatchFilter, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             oAdvices.setSendDate(dtSettlementDate);
             oAdvices.setAdviceType(iSEPAAdviceType);
@@ -409,13 +409,13 @@ INNER JOIN tdCustomers s ON m.CustomerID=s.CustomerID";
 			FastString oOutputReportData = new FastString();
 			oOutputReportData.bAppend("<OutputReportData>" + StringFunctions.vbCrLf());
 			oOutputReportData.bAppend("<BatchNumber>");
-			oOutputReportData.bAppend(DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdDebitAdviceBatches", sBatchFilter, "", PublicEnums.wfEnumDataSources.gciDB));
+			oOutputReportData.bAppend(DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdDebitAdviceBatches", sBatchFilter, "", PublicEnums.wfEnumDataSources.wfDataSourceData));
 			oOutputReportData.bAppend("</BatchNumber>" + StringFunctions.vbCrLf());
 			oOutputReportData.bAppend("<BookingDate>");
 			// The booking date in the summary is the current date, not the booking date passed in.
 			oOutputReportData.bAppend(DateTime.Now.ToString("dd.MM.yyyy"));
 			oOutputReportData.bAppend("</BookingDate>" + StringFunctions.vbCrLf());
-            DateTime dtDueDateValue = DataMethods.gdtGetDBValue(oClientInfo, "DueDate", "tdDebitAdviceBatches", sBatchFilter, new DateTime(0), PublicEnums.wfEnumDataSources.gciDB);
+            DateTime dtDueDateValue = DataMethods.gdtGetDBValue(oClientInfo, "DueDate", "tdDebitAdviceBatches", sBatchFilter, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
             // An invalid due date is shown in the summary as the current date.
             if (!DataTypeFunctions.gbDate(dtDueDateValue))
                 dtDueDateValue = DateTime.Now;
@@ -485,7 +485,7 @@ INNER JOIN tdCustomers s ON m.CustomerID=s.CustomerID";
 		public static Recordset grsGetCustomerBank(ClientInfo oClientInfo, Recordset rsDebitAdviceBatchPos) {
             Recordset rsRet = DataMethods.grsGetDBRecordset(oClientInfo, "b.BankDataID,b.BankIBAN,b.BankBIC,COALESCE(b.BankAccountOwner, a.Name1) AS BankAccountOwner,b.SEPAMandat,COALESCE(b.SEPADate,b.ChangeDate,b.CreationDate) AS SEPADate,b.SEPASequenceType", @"tdCustomers c
 INNER JOIN tdAddresses a ON c.AddressID = a.AddressID
-INNER JOIN tdBankData b ON b.CustomerID = c.CustomerID", "b.BankDataID=" + rsDebitAdviceBatchPos["CustomerBankID"].lValue, "", "", PublicEnums.wfEnumDataSources.gciDB);
+INNER JOIN tdBankData b ON b.CustomerID = c.CustomerID", "b.BankDataID=" + rsDebitAdviceBatchPos["CustomerBankID"].lValue, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (!rsRet.EOF) {
 				DynamicObject oArgs = new DynamicObject();
@@ -571,7 +571,7 @@ INNER JOIN tdBankData b ON b.CustomerID = c.CustomerID", "b.BankDataID=" + rsDeb
                 string sColumns = "max(b.BookingDate)";
                 string sJoinExpr = @"tdDebitAdviceBatches b inner join tdDebitAdviceBatchPos bp on b.BatchID=bp.BatchID inner join tdBankData bd on bp.CustomerBankID=bd.BankDataID";
                 string sFilter = "b.BatchState=-1 and b.OutputType=2 and bp.CustomerBankID=" + lCustomerBankID;
-                DateTime dtUsageDate = DataMethods.gdtGetDBValue(oClientInfo, sColumns, sJoinExpr, sFilter, new DateTime(0), PublicEnums.wfEnumDataSources.gciDB);
+                DateTime dtUsageDate = DataMethods.gdtGetDBValue(oClientInfo, sColumns, sJoinExpr, sFilter, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // No earlier SEPA batch for this bank returns the default date, and the mandate
                 // then counts as expired.
                 if (dtUsageDate > DateTime.MinValue)

@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
             SEPAVersion = oSEPA.SEPAVersion;    //Revisionsversion ermitteln
 
             int lBatchID = o.get_lProp("BatchID", 0);
-            string sSenderIBAN = DataMethods.gsGetDBValue(oClientInfo, "IBAN", "tdBankAccounts", "BankAccountID=" + o.get_lProp("BankAccountID", 0), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.eDBOLTP);
+            string sSenderIBAN = DataMethods.gsGetDBValue(oClientInfo, "IBAN", "tdBankAccounts", "BankAccountID=" + o.get_lProp("BankAccountID", 0), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             #region Senderdaten Prüfen
             if (!SEPATools.gbCheckIBAN(sSenderIBAN))
@@ -77,7 +77,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
             }
             else
             {
-                sSenderBIC = DataMethods.gsGetDBValue(oClientInfo, "BIC", "tdBankAccounts", "BankAccountID=" + o.get_lProp("BankAccountID", 0), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.eDBOLTP);
+                sSenderBIC = DataMethods.gsGetDBValue(oClientInfo, "BIC", "tdBankAccounts", "BankAccountID=" + o.get_lProp("BankAccountID", 0), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!SEPATools.gbCheckBIC(sSenderBIC))
                 {
                     if (glCheckMode == -1)
@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
             }
             #endregion
 
-            string sXSD = DataMethods.gsGetDBValue(oClientInfo, "BankXSD", "tdBankAccounts", "BankAccountID=" + o.get_lProp("BankAccountID", 0), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.eDBOLTP);
+            string sXSD = DataMethods.gsGetDBValue(oClientInfo, "BankXSD", "tdBankAccounts", "BankAccountID=" + o.get_lProp("BankAccountID", 0), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             DateTime dtBookingDate = o.get_dtProp("BookingDate", new DateTime(0));
             // The default of DateTime(0) marks a missing booking date and is rejected here.
             if (!DataTypeFunctions.gbDate(dtBookingDate))
@@ -110,7 +110,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
                 return;
             }
             string sWhere = "BatchID=" + lBatchID;
-            string sBatchNumber = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentDebtBatches", sWhere, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.eDBOLTP);
+            string sBatchNumber = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentDebtBatches", sWhere, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Sender der Transaktion setzen
             string sSenderName = SEPATools.getSenderName(oClientInfo, o.get_lProp("BankAccountID", 0));
@@ -132,7 +132,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
             for (int i = 0; i <= 15; i++)
                 arPaymentDesc[i] = "";
 
-            DateTime dtDueDate = DataMethods.gdtGetDBValue(oClientInfo, "DueDate", "tdPaymentDebtBatches", sWhere, new DateTime(0), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.eDBOLTP);
+            DateTime dtDueDate = DataMethods.gdtGetDBValue(oClientInfo, "DueDate", "tdPaymentDebtBatches", sWhere, new DateTime(0), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Earlier merge links are cleared first, so a rerun of the batch does not keep stale
             // SumPosID links from the last run.
             DataMethods2.glDBUpdate(oClientInfo, "tdPaymentDebtBatchPos", "SumPosID=NULL", sWhere);
@@ -142,7 +142,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
             string sFields2 = "p.PosID,p.OpenItemID,p.CustomerBankID,p.PaymentDesc,p.CurrUnit,p.PaymentAmount,s.CustomerNumber,m.OpenItemNr";
             // The positions are ordered by customer bank and currency. Merging only joins
             // neighbouring rows, so this order lets equal bank accounts follow each other.
-            rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields2, sTables, sWhere, "", sFields, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.eDBOLTP);
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields2, sTables, sWhere, "", sFields, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             DynamicObject oDynSumPos = null;
             int lCombineOpenItems = o.get_lProp("CombineOpenItems", 0);
@@ -340,13 +340,13 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
             FastString sb = new FastString();
             sb.bAppend("<OutputReportData>" + StringFunctions.vbCrLf());
             sb.bAppend("<BatchNumber>");
-            sb.bAppend(DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentDebtBatches", sWhere, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.eDBOLTP));
+            sb.bAppend(DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentDebtBatches", sWhere, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
             sb.bAppend("</BatchNumber>" + StringFunctions.vbCrLf());
             sb.bAppend("<BookingDate>");
             // The creation date on the cover sheet is today's date, not the booking date.
             sb.bAppend(System.DateTime.Now.ToString("dd.MM.yyyy"));
             sb.bAppend("</BookingDate>" + StringFunctions.vbCrLf());
-            DateTime dt = DataMethods.gdtGetDBValue(oClientInfo, "DueDate", "tdPaymentDebtBatches", sWhere, new DateTime(0), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.eDBOLTP);
+            DateTime dt = DataMethods.gdtGetDBValue(oClientInfo, "DueDate", "tdPaymentDebtBatches", sWhere, new DateTime(0), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // A missing due date falls back to today.
             if (!DataTypeFunctions.gbDate(dt))
                 dt = System.DateTime.Now;
@@ -413,7 +413,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
             // The account owner falls back to the address Name1 when the bank data has no owner.
             return DataMethods.grsGetDBRecordset(oClientInfo, "b.BankIBAN, b.BankBIC, COALESCE(b.BankAccountOwner, a.Name1) AS BankAccountOwner",
                                             "tdCustomers c INNER JOIN tdAddresses a ON c.AddressID = a.AddressID INNER JOIN tdBankData b ON b.CustomerID = c.CustomerID",
-                                            "b.BankDataID=" + lCustomerBankID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.eDBOLTP);
+                                            "b.BankDataID=" + lCustomerBankID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
 

@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
 
       int lBatchID = (int) oPaymentParams.get_lProp("BatchID", 0);
 
-      string sOwnerIBAN = DataMethods.gsGetDBValue(oClientInfo, "IBAN", "tdBankAccounts", "BankAccountID=" + oPaymentParams.get_lProp("BankAccountID", 0), "", PublicEnums.wfEnumDataSources.Combined);
+      string sOwnerIBAN = DataMethods.gsGetDBValue(oClientInfo, "IBAN", "tdBankAccounts", "BankAccountID=" + oPaymentParams.get_lProp("BankAccountID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
       if( SEPATools.gbCheckIBAN(sOwnerIBAN) == false )
       {
         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "SEPA: Die IBAN der Hausbank ist nicht korrekt angegeben (Prüfziffern)."));
@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
       }
       else
       {
-        sOwnerBIC = DataMethods.gsGetDBValue(oClientInfo, "BIC", "tdBankAccounts", "BankAccountID=" + oPaymentParams.get_lProp("BankAccountID", 0), "", PublicEnums.wfEnumDataSources.Combined);
+        sOwnerBIC = DataMethods.gsGetDBValue(oClientInfo, "BIC", "tdBankAccounts", "BankAccountID=" + oPaymentParams.get_lProp("BankAccountID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
         if (SEPATools.gbCheckBIC(sOwnerBIC) == false)
         {
           if (lCheckBIC == -1)
@@ -94,7 +94,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
         }
       }
 
-      string sBankXSD = DataMethods.gsGetDBValue(oClientInfo, "BankXSD", "tdBankAccounts", "BankAccountID=" + oPaymentParams.get_lProp("BankAccountID", 0), "", PublicEnums.wfEnumDataSources.Combined);
+      string sBankXSD = DataMethods.gsGetDBValue(oClientInfo, "BankXSD", "tdBankAccounts", "BankAccountID=" + oPaymentParams.get_lProp("BankAccountID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
       DateTime dBookingDate = (DateTime) oPaymentParams.get_dtProp("BookingDate", new DateTime(0));
       if( DataTypeFunctions.gbDate(dBookingDate) == false)
@@ -108,7 +108,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
       string sWhere = "BatchID=" + lBatchID;
 
       // Batchnummer laden für Exportdatei.
-      string sBatchNumber = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentBatches", sWhere, "", PublicEnums.wfEnumDataSources.Combined);
+      string sBatchNumber = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentBatches", sWhere, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
       // Absender setzen
       string sSender = SEPATools.getSenderName(oClientInfo, (int) oPaymentParams.get_lProp("BankAccountID", 0));
@@ -130,7 +130,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
 
       // Termin aus tdPaymentBatches holen
       String[] asPayDesc = new String[16];
-      DateTime dFutDate = DataMethods.gdtGetDBValue(oClientInfo, "DueDate", "tdPaymentBatches", sWhere, new DateTime(0), PublicEnums.wfEnumDataSources.Combined);
+      DateTime dFutDate = DataMethods.gdtGetDBValue(oClientInfo, "DueDate", "tdPaymentBatches", sWhere, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
       // Only the first entry carries the description; the other fifteen stay empty so none are
       // null when passed on.
       for (int lStrCount = 0; lStrCount <= 15; lStrCount++)
@@ -153,9 +153,9 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
       DataMethods2.glDBUpdate(oClientInfo, "tdPaymentBatchPos", "SumPosID=NULL", sWhere);
       // Rows are sorted by SupplierBankID and currency, which lets combining only compare each row
       // with the previous sum.
-      Recordset rsSource = DataMethods.grsGetDBRecordset(oClientInfo, sPositionFields2, sTables, sWhere, "", sPositionFields, PublicEnums.wfEnumDataSources.Combined);
+      Recordset rsSource = DataMethods.grsGetDBRecordset(oClientInfo, sPositionFields2, sTables, sWhere, "", sPositionFields, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-      string sDescBaseData = DataMethods.gsGetDBValue(oClientInfo, "BaseDataValue", "tdDebitAdviceBaseData", "BaseDataName='PaymentDesc' AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, "", PublicEnums.wfEnumDataSources.Combined);
+      string sDescBaseData = DataMethods.gsGetDBValue(oClientInfo, "BaseDataValue", "tdDebitAdviceBaseData", "BaseDataName='PaymentDesc' AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
       DynamicObject oDynSumPos = null;
       int lCombineOpenItems = (int) oPaymentParams.get_lProp("CombineOpenItems", 0);
 
@@ -380,13 +380,13 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
       // by name, so renaming one breaks the slip.
       sbReportData.bAppend("<OutputReportData>" + StringFunctions.vbCrLf());
       sbReportData.bAppend("<BatchNumber>");
-      sbReportData.bAppend(DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentBatches", sWhere, "", PublicEnums.wfEnumDataSources.Combined));
+      sbReportData.bAppend(DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentBatches", sWhere, "", PublicEnums.wfEnumDataSources.wfDataSourceData));
       sbReportData.bAppend("</BatchNumber>" + StringFunctions.vbCrLf());
       sbReportData.bAppend("<BookingDate>");
       // The booking date shown is the export day, not the BookingDate parameter checked above.
       sbReportData.bAppend(DateTime.Now.ToString("dd.MM.yyyy"));
       sbReportData.bAppend("</BookingDate>" + StringFunctions.vbCrLf());
-      DateTime dtDateTime = DataMethods.gdtGetDBValue(oClientInfo, "DueDate", "tdPaymentBatches", sWhere, new DateTime(0), PublicEnums.wfEnumDataSources.Combined);
+      DateTime dtDateTime = DataMethods.gdtGetDBValue(oClientInfo, "DueDate", "tdPaymentBatches", sWhere, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
       if (!DataTypeFunctions.gbDate(dtDateTime))
         dtDateTime = DateTime.Now;
       sbReportData.bAppend("<DueDate>");
@@ -480,7 +480,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
     {
       // Returns one row, or none when the bank ID matches nothing; the owner name falls back to
       // the supplier address name.
-      return DataMethods.grsGetDBRecordset(oClientInfo, "b.BankIBAN, b.BankBIC, COALESCE(b.BankAccountOwner, a.Name1) AS BankAccountOwner", "tdSuppliers s INNER JOIN tdAddresses a ON s.AddressID = a.AddressID INNER JOIN tdBankDataS b ON b.SupplierID = s.SupplierID", "b.BankDataID=" + lSupplierBankID, "", "", PublicEnums.wfEnumDataSources.Combined);   
+      return DataMethods.grsGetDBRecordset(oClientInfo, "b.BankIBAN, b.BankBIC, COALESCE(b.BankAccountOwner, a.Name1) AS BankAccountOwner", "tdSuppliers s INNER JOIN tdAddresses a ON s.AddressID = a.AddressID INNER JOIN tdBankDataS b ON b.SupplierID = s.SupplierID", "b.BankDataID=" + lSupplierBankID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);   
     }
 
 

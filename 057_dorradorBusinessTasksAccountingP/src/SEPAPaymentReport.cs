@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
  
       int lBatchID = mlGetBatchID(oClientInfo, sParams);
 
-      rsBody = DataMethods.grsGetDBRecordset(oClientInfo, "OutputReportData", "tdPaymentBatches", "BatchID=" + lBatchID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Combined);
+      rsBody = DataMethods.grsGetDBRecordset(oClientInfo, "OutputReportData", "tdPaymentBatches", "BatchID=" + lBatchID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
       if(rsBody.EOF == false)
       {
@@ -93,7 +93,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
       // has run.
       if (lBatchID == 0) return 0;
 
-      string sOutput = DataMethods.gsGetDBValue(oClientInfo, "OutputReportData", "tdPaymentBatches", "BatchID=" + lBatchID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Combined);
+      string sOutput = DataMethods.gsGetDBValue(oClientInfo, "OutputReportData", "tdPaymentBatches", "BatchID=" + lBatchID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
       if (sOutput.bIsNullOrEmpty()) return 0;
 

@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
             Recordset rs;
             int lBatchID = mlGetBatchID(oClientInfo, sParams);
             // Only the OutputReportData column is selected, so rs[0] is that XML document.
-            rs = DataMethods.grsGetDBRecordset(oClientInfo, "OutputReportData", "tdPaymentDebtBatches", "BatchID=" + lBatchID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.eDBOLTP);
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, "OutputReportData", "tdPaymentDebtBatches", "BatchID=" + lBatchID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!rs.EOF)
             {
                 FastString sb = new FastString();
@@ -98,7 +98,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
                 return 0;
             else
             {
-                string sXmlDoc = DataMethods.gsGetDBValue(oClientInfo, "OutputReportData", "tdPaymentDebtBatches", "BatchID=" + lBatchID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.eDBOLTP);
+                string sXmlDoc = DataMethods.gsGetDBValue(oClientInfo, "OutputReportData", "tdPaymentDebtBatches", "BatchID=" + lBatchID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (sXmlDoc.bIsNullOrEmpty())
                     return 0;
                 else

@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
                 "tdImpersonalAccounts",
                 sWhere,
                 "", "",
-                wfEnumDataSources.wfCurrentData);
+                wfEnumDataSources.wfDataSourceData);
 
             while (frsAccounts.EOF == false)
             {
@@ -91,7 +91,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
         public static bool gbImportAccountTemplate(ClientInfo oClientInfo, int lTemplateID, bool bOverwriteExisting, bool bAllDivisions, int lAccountLength, int lDatevAccountLength)
         {
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsAccountTemplateAccounts", "TemplateID=" + lTemplateID.ToString(),
-                                                    "", "", wfEnumDataSources.wfBaseData);
+                                                    "", "", wfEnumDataSources.wfDataSourceData);
             // An empty template stops the import before any setting or account is written.
             if (rs.EOF == true)
             {
@@ -143,7 +143,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
                 QueryParams oQP = new QueryParams("AccountNumber", sAcctNr);
                 // 0 means no account with this number exists yet in scope, which sends the row to
                 // the insert branch.
-                int lAccountID = DataMethods.glGetDBValuePQ(oClientInfo, "AccountID", "tdImpersonalAccounts", sStartWhere, oQP, 0, wfEnumDataSources.wfCurrentData);
+                int lAccountID = DataMethods.glGetDBValuePQ(oClientInfo, "AccountID", "tdImpersonalAccounts", sStartWhere, oQP, 0, wfEnumDataSources.wfDataSourceData);
 
                 string sTaxCode;
                 // An empty template tax code is written as SQL NULL rather than 0. Otherwise the
@@ -244,7 +244,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             // Reads the template header, which holds the balance, profit-and-loss and management
             // report definitions as text for mlImportBalance.
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsAccountTemplates", "TemplateID=" + lTemplateID.ToString(),
-                                                        "", "", wfEnumDataSources.wfBaseData);
+                                                        "", "", wfEnumDataSources.wfDataSourceData);
             if (rs.EOF == true)
             {
                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Dieser Kontenrahmen konnte nicht ermittelt werden."));
@@ -352,7 +352,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             else sWhere = "DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString();
 
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsAccountTemplateBookingAccounts", "TemplateID=" + lTemplateID.ToString(),
-                                                        "", "", wfEnumDataSources.wfBaseData);
+                                                        "", "", wfEnumDataSources.wfDataSourceData);
 
 
             while (rs.EOF == false)
@@ -372,13 +372,13 @@ namespace dorrador.BusinessTasks.Accounting.Tools
                 int lAccountID = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts", 
                                     "AccountNumber=" + sAcctNr.gs2Sql() 
                                     + " AND "
-                                    + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                                    + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 // Template rows whose ledger account cannot be found are skipped silently.
                 if (lAccountID != 0)
                 {
                     //UpdateMode ?
-                    if (DataMethods.gbDBExists(oClientInfo, "AccountName", "tdBookingAccounts", sWhere2, wfEnumDataSources.wfCurrentData) == true)
+                    if (DataMethods.gbDBExists(oClientInfo, "AccountName", "tdBookingAccounts", sWhere2, wfEnumDataSources.wfDataSourceData) == true)
                     {
                         if (bOverwriteExisting == true)
                         {
@@ -435,7 +435,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             else sWhere = "DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString();
 
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsAccountTemplateDefaultAccounts", "TemplateID=" + lTemplateID.ToString(),
-                                                        "", "", wfEnumDataSources.wfBaseData);
+                                                        "", "", wfEnumDataSources.wfDataSourceData);
             while (rs.EOF == false)
             {
                 // Each template row holds account numbers, and these are converted to AccountIDs
@@ -521,50 +521,50 @@ namespace dorrador.BusinessTasks.Accounting.Tools
                 // in the default account row.
                 int lPurchaseRevenueAccount = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                     "AccountNumber=" + sPurchaseRevenueAccount.gs2Sql()
-                    + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                    + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 int lPurchaseCashDiscountAccount = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                         "AccountNumber=" + sPurchaseCashDiscountAccount.gs2Sql()
-                        + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                        + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 int lPurchaseVATAccount = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                     "AccountNumber=" + sPurchaseVATAccount.gs2Sql()
-                    + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                    + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 int lSalesRevenueAccount = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                     "AccountNumber=" + sSalesRevenueAccount.gs2Sql()
-                    + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                    + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 int lSalesCashDiscountAccount = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                     "AccountNumber=" + sSalesCashDiscountAccount.gs2Sql()
-                    + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                    + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 int lSalesVATAccount = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                     "AccountNumber=" + sSalesVATAccount.gs2Sql()
-                    + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                    + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 int lPurchaseOICompleteAccount = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                     "AccountNumber=" + sPurchaseOICompleteAccount.gs2Sql()
-                    + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                    + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 int lSalesVATAccountNotDue = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                     "AccountNumber=" + sSalesVATAccountNotDue.gs2Sql()
-                    + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                    + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 int lSalesOICompleteAccount = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                     "AccountNumber=" + sSalesOICompleteAccount.gs2Sql()
-                    + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                    + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 int lSalesReceivedPrePayments = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                     "AccountNumber=" + sSalesReceivedPrePayments.gs2Sql()
-                    + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                    + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
 
                 // One default-account row exists per division and tax key.
                 string sWhere2 = "DivisionNr=" + lDivisionNr.ToString()
                     + " AND TaxKey=" + lTaxKey.ToString();
 
-                if (DataMethods.gbDBExists(oClientInfo, "AccID", "tdBookingDefaultAccounts", sWhere2, wfEnumDataSources.wfCurrentData) == true)
+                if (DataMethods.gbDBExists(oClientInfo, "AccID", "tdBookingDefaultAccounts", sWhere2, wfEnumDataSources.wfDataSourceData) == true)
                 {
                     if (bOverwriteExisting == true)
                     {
@@ -650,7 +650,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             else sWhere = "DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString();
 
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsAccountTemplateTaxAccounts", "TemplateID=" + lTemplateID.ToString(),
-                                                        "", "", wfEnumDataSources.wfBaseData);
+                                                        "", "", wfEnumDataSources.wfDataSourceData);
             while (rs.EOF == false)
             {
                 // Tax rows name their accounts by number. These are padded and resolved to
@@ -699,19 +699,19 @@ namespace dorrador.BusinessTasks.Accounting.Tools
                 // A number that is not found resolves to 0 and is written as 0.
                 int lImpersonalAccount = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                     "AccountNumber=" + sImpersonalAccount.gs2Sql()
-                    + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                    + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 int lClearingAccount = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                     "AccountNumber=" + sClearingAccount.gs2Sql()
-                    + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                    + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 int lTaxAccount = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                     "AccountNumber=" + sTaxAccount.gs2Sql()
-                    + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                    + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 int lCashDiscount = DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts",
                     "AccountNumber=" + sCashDiscountAccount.gs2Sql()
-                    + " AND " + sWhere, 0, wfEnumDataSources.wfCurrentData);
+                    + " AND " + sWhere, 0, wfEnumDataSources.wfDataSourceData);
 
                 string sAcctTemplate = rs["AccountTemplate"].sValue;
 
@@ -724,7 +724,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
                     + " AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString();
 
                 // Existing rows are only updated when bOverwriteExisting is set.
-                if (DataMethods.gbDBExists(oClientInfo, "TaxKey", "tdTaxAccounts", sWhere2, wfEnumDataSources.wfCurrentData) == true)
+                if (DataMethods.gbDBExists(oClientInfo, "TaxKey", "tdTaxAccounts", sWhere2, wfEnumDataSources.wfDataSourceData) == true)
                 {
                     if (bOverwriteExisting == true)
                     {
@@ -780,7 +780,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             // Copies only accounts of the source division. Each copy gets a new AccountID and the
             // target DivisionNr, and every other column is taken from the source row.
             rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdImpersonalAccounts",
-                "DivisionNr=" + lSrcDivision.ToString(), "", "", wfEnumDataSources.wfCurrentData);
+                "DivisionNr=" + lSrcDivision.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
 
             while (rs.EOF == false)
             {
@@ -790,7 +790,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
                 sWhere = "AccountNumber=" + rs["AccountNumber"].sValue.gsStr2Sql()
                          + " AND (DivisionNr=0 OR DivisionNr=" + lTargetDivision.ToString() + ")";
 
-                if (DataMethods.gbDBExists(oClientInfo, "AccountID", "tdImpersonalAccounts", sWhere, wfEnumDataSources.wfCurrentData) == false)
+                if (DataMethods.gbDBExists(oClientInfo, "AccountID", "tdImpersonalAccounts", sWhere, wfEnumDataSources.wfDataSourceData) == false)
                 {
                     sFld = "";
                     sVal = "";

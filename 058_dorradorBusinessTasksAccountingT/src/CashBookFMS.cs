@@ -22,7 +22,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
             
             // Reads every journal line written for this session position. A single position can
             // produce several lines.
-            Recordset set = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBookingJournalPos", "SessionPosID=" + ((SessionPos)oDynParams.get_oProp("SessionPos", null)).oMember.get_lProp("PosID", 0).ToString(), "", "", wfEnumDataSources.dsMainDBO);
+            Recordset set = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBookingJournalPos", "SessionPosID=" + ((SessionPos)oDynParams.get_oProp("SessionPos", null)).oMember.get_lProp("PosID", 0).ToString(), "", "", wfEnumDataSources.wfDataSourceData);
             // lAccountID is declared outside the loop, so a line whose AccountType is not 1 keeps
             // the account of an earlier line. Such a line still gets lBookingMode -1 and is
             // skipped.
@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
                 // up in tdCashBooks. A missing cash book gives -1, and the line is ignored.
                 if (set["AccountType"].lValue == 1) {
                      lAccountID = set["AccountID"].lValue;
-                    lBookingMode  = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "FMSBookingMode", "tdCashBooks", "AccountID=" + lAccountID.ToString(), -1, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsMainDBO);
+                    lBookingMode  = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "FMSBookingMode", "tdCashBooks", "AccountID=" + lAccountID.ToString(), -1, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 // FMSBookingMode 1 forbids booking directly to the account, so the whole event
                 // aborts with a message.
@@ -47,7 +47,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
                 if ((set["DebitAmount"].cValue == 0M) && (set["CreditAmount"].cValue == 0M)) lBookingMode = -1;
                 // Mode 0 mirrors the line as a new cash book entry in the line's booking period.
                 if (lBookingMode == 0) {
-                    lCashBookID = DataMethods.glGetDBValue(oClientInfo, "CashBookID", "tdCashBooks", "AccountID=" + lAccountID.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsMainDBO);
+                    lCashBookID = DataMethods.glGetDBValue(oClientInfo, "CashBookID", "tdCashBooks", "AccountID=" + lAccountID.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // A closed period blocks the posting. Entries already saved for earlier lines
                     // in this loop are not removed here.
                     if (CashBookFunctions.gbCashBookClosed(oClientInfo, lCashBookID, set["BookingPeriod"].lValue)) {
@@ -76,10 +76,10 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
                     else {
                         int lAdressID = 0;
                         if (set["ContraAccountType"].lValue == (int)wfEnumAccountTypes.atCustomer)
-                            lAdressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + set["ContraAccountID"].lValue.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsMainDBO);
+                            lAdressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + set["ContraAccountID"].lValue.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         else
-                            lAdressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdSuppliers", "SupplierID=" + set["ContraAccountID"].lValue.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsMainDBO);
-                        var sMatchCode =  DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdAddresses", "AddressID=" + lAdressID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsMainDBO);
+                            lAdressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdSuppliers", "SupplierID=" + set["ContraAccountID"].lValue.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        var sMatchCode =  DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdAddresses", "AddressID=" + lAdressID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         oCashBookPosDynObj.set_Prop("BookingText", StringFunctions.Left(oCashBookPosDynObj.get_sProp("BookingText", ""), 49) + " " + StringFunctions.Left(sMatchCode, 50));
                         oCashBookPosDynObj.set_Prop("ContraAccountID", -1);
                     }

@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
             if (oSessionPos.oMember.get_lProp("PosID", 0) == 0)
                 return;
 
-            Recordset set = DataMethods.grsGetDBRecordset(oClientInfo, "PosID,CashBookID,BookingPeriod", "tdCashBookPos", "BookingPosID=" + ((SessionPos)oDynParams.get_oProp("SessionPos", null)).oMember.get_lProp("PosID", 0).ToString(), "", "", wfEnumDataSources.dsMainDBO);
+            Recordset set = DataMethods.grsGetDBRecordset(oClientInfo, "PosID,CashBookID,BookingPeriod", "tdCashBookPos", "BookingPosID=" + ((SessionPos)oDynParams.get_oProp("SessionPos", null)).oMember.get_lProp("PosID", 0).ToString(), "", "", wfEnumDataSources.wfDataSourceData);
             while (!set.EOF) {
                 // If any linked entry lies in a closed period, the deletion is cancelled. Entries
                 // deleted earlier in this loop stay deleted.

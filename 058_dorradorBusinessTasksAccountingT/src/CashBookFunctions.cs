@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
             decimal cRes;
             int lCloseID = glCashBookClosed(oClientInfo, lCashBookID, lPeriod);
             if (lCloseID != 0) {
-                cRes =DataMethods.gcGetDBValue(oClientInfo, "CashBookBalance", "tdCashBookClose", "CloseID=" + lCloseID.ToString(), 0m, wfEnumDataSources.dsMainDBO);
+                cRes =DataMethods.gcGetDBValue(oClientInfo, "CashBookBalance", "tdCashBookClose", "CloseID=" + lCloseID.ToString(), 0m, wfEnumDataSources.wfDataSourceData);
                 return cRes;
             }
 
@@ -45,7 +45,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
             string sClause = "CashBookID=" + lCashBookID.ToString() + " AND BookingPeriod=" + lPeriod.ToString();
             // Direction 1 adds the amount and direction 0 subtracts it, e.g. 50 in direction 1
             // gives +50 and 20 in direction 0 gives -20.
-            Recordset set = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(BookingAmount * ((BookingDirection * 2)-1) )", "tdCashBookPos", sClause, "", "", wfEnumDataSources.dsMainDBO);
+            Recordset set = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(BookingAmount * ((BookingDirection * 2)-1) )", "tdCashBookPos", sClause, "", "", wfEnumDataSources.wfDataSourceData);
             if (!set.EOF)
                 cRes += set[0].cValue;
 
@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
             // Entries without a BookingPosID have not been posted to the ledger yet, so the cash
             // book cannot be closed while any exist.
             sClause = "CashBookID=" + lCashBookID.ToString() + " AND BookingPeriod=" + lPeriod.ToString() + " AND (BookingPosID=0 OR BookingPosID IS NULL)";
-            if (DataMethods.gbDBExists(oClientInfo, "PosID", "tdCashBookPos", sClause, wfEnumDataSources.dsMainDBO)) {
+            if (DataMethods.gbDBExists(oClientInfo, "PosID", "tdCashBookPos", sClause, wfEnumDataSources.wfDataSourceData)) {
                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Das Kassenbuch wurde noch nicht vollständig verbucht und kann daher nicht abgeschlossen werden."));
                 return false;
             }
@@ -111,7 +111,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
                 return false;
             }
 
-            int lCloseID = DataMethods.glGetDBValue(oClientInfo, "CloseID", "tdCashBookClose", "CashBookID=" + lCashBookID.ToString() + " AND Period=" + lPeriod.ToString() + " AND IsClosed=-1", 0, wfEnumDataSources.dsMainDBO);
+            int lCloseID = DataMethods.glGetDBValue(oClientInfo, "CloseID", "tdCashBookClose", "CashBookID=" + lCashBookID.ToString() + " AND Period=" + lPeriod.ToString() + " AND IsClosed=-1", 0, wfEnumDataSources.wfDataSourceData);
             if (lCloseID == 0) {
                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Dieses Kassenbuch war für diese Periode nicht abgeschlossen"));
                 return false;
@@ -142,7 +142,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
         /// Returns the CloseID of the active close, or 0 when the period is open.
         /// </summary>
         public static int glCashBookClosed(ClientInfo oClientInfo, int lCashBookID, int lPeriod) {
-            int lRes = DataMethods.glGetDBValue(oClientInfo, "CloseID", "tdCashBookClose", "CashBookID=" + lCashBookID.ToString() + " AND Period=" + lPeriod.ToString() + " AND IsClosed=-1", 0, wfEnumDataSources.dsMainDBO);
+            int lRes = DataMethods.glGetDBValue(oClientInfo, "CloseID", "tdCashBookClose", "CashBookID=" + lCashBookID.ToString() + " AND Period=" + lPeriod.ToString() + " AND IsClosed=-1", 0, wfEnumDataSources.wfDataSourceData);
             return lRes;
         }
     }

@@ -56,7 +56,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 
             // The next number is one more than the number on the most recently created entry
             // (highest PosID), not the highest number present. An empty result gives 1.
-            sQuery = DataMethods.gsGetDBValue(oClientInfo, "PosNumber", "tdCashBookPos", sClause + "  ORDER BY PosID DESC", "", wfEnumDataSources.dsMainDBO);
+            sQuery = DataMethods.gsGetDBValue(oClientInfo, "PosNumber", "tdCashBookPos", sClause + "  ORDER BY PosID DESC", "", wfEnumDataSources.wfDataSourceData);
             sQuery = (DataTypeFunctions.glCInt(sQuery) + 1).ToString();
 
             return DataTypeFunctions.glCInt(sQuery);
@@ -82,7 +82,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
         }
 
         public bool bSetTemplate(ClientInfo oClientInfo, int lTemplateID) {
-            var sRes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCashBookTemplates", "TemplateID=" + lTemplateID.ToString(), "", "", wfEnumDataSources.dsMainDBO);
+            var sRes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCashBookTemplates", "TemplateID=" + lTemplateID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
             if (sRes.EOF) {
                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Schablone konnte nicht ermittelt werden"));
                 return false;
@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 
             } else {
                 sWhere = "PosID=" + oMember.get_lProp("PosID", 0).ToString();
-                bInsert = (!DataMethods.gbDBExists(oClientInfo, "PosID", "tdCashBookPos", sWhere, wfEnumDataSources.dsMainDBO));
+                bInsert = (!DataMethods.gbDBExists(oClientInfo, "PosID", "tdCashBookPos", sWhere, wfEnumDataSources.wfDataSourceData));
             }
 
             sFields = "";
@@ -128,13 +128,13 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 
                 // The clause 1=2 returns no rows and only supplies the column list, so only
                 // properties that have a matching column are written.
-                Recordset oRecSet = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCashBookPos", "1=2", "", "", wfEnumDataSources.dsMainDBO);
+                Recordset oRecSet = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCashBookPos", "1=2", "", "", wfEnumDataSources.wfDataSourceData);
                 DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oMember, oRecSet, "", ref sFields, ref sValues);
                 oRecSet.Close();
                 sQuery = "INSERT INTO tdCashBookPos(" + sFields + ") VALUES(" + sValues + ")";
                 DataMethods2.glDBExecute(oClientInfo, sQuery);
             } else {
-                Recordset oRecSet = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCashBookPos", sWhere, "", "", wfEnumDataSources.dsMainDBO);
+                Recordset oRecSet = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCashBookPos", sWhere, "", "", wfEnumDataSources.wfDataSourceData);
                 DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oMember, oRecSet, "PosID", ref sValues);
                 oRecSet.Close();
                 if (sValues.bIsNotNullOrEmpty())
@@ -146,7 +146,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 
         public bool bLoad(ClientInfo oClientInfo, int lPosID) {
             bClear();
-            var oRes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCashBookPos", "PosID=" + lPosID.ToString(), "", "", wfEnumDataSources.dsMainDBO);
+            var oRes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCashBookPos", "PosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
             if (oRes.EOF) {
                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Position konnte nicht ermittelt werden"));
                 return false;

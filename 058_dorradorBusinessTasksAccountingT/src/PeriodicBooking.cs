@@ -43,7 +43,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 			sCriteria = DataTools.gsClauseAnd(sCriteria, "(EndPeriod IS NULL OR EndPeriod>=" + oParams.lBookingPeriod.ToString() + ")");
 			if (oParams.sBookingGroup.bIsNotNullOrEmpty())
 				sCriteria = DataTools.gsClauseAnd(sCriteria, "PeriodicBookingGroup=" + DataTools.gsStr2Sql(oParams.sBookingGroup));
-			rs = DataMethods.grsGetDBRecordset(oClientInfo, "PosID", "tdPeriodicBookingPos", sCriteria, "", "", wfEnumDataSources.wfDataSourceDB);
+			rs = DataMethods.grsGetDBRecordset(oClientInfo, "PosID", "tdPeriodicBookingPos", sCriteria, "", "", wfEnumDataSources.wfDataSourceData);
 			while (!rs.EOF) {
 				//Position prüfen und falls erforderlich verarbeiten
 				if (!bProcessPos(oClientInfo, rs[0].lValue, oParams)) bOk = false;
@@ -73,10 +73,10 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 			String sCriteria = "PosID=" + lPosID.ToString() + " AND Period=" + oParams.lBookingPeriod.ToString();
 			// The journal row written at the end is the only guard against double posting;
 			// rerunning the same period is therefore harmless.
-			if (DataMethods.gbDBExists(oClientInfo, "PosID", "tdPeriodicBookingJournal", sCriteria, wfEnumDataSources.wfDataSourceDB)) return true;
+			if (DataMethods.gbDBExists(oClientInfo, "PosID", "tdPeriodicBookingJournal", sCriteria, wfEnumDataSources.wfDataSourceData)) return true;
 
 			//Blueprint Position laden
-			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "StartPeriod,EndPeriod,IntervalType", "tdPeriodicBookingPos", "PosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceDB);
+			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "StartPeriod,EndPeriod,IntervalType", "tdPeriodicBookingPos", "PosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
 			if (rs.EOF) {
 				//Fehler beim Lesen der Position
 				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Lesen der Position."));
@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 			// new ones.
 			if (oParams.lSessionID.Equals(0)) {
 				//Journal der Sessionpositionen ermitteln
-				Int32 lBookingJournalID = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingJournalIDPeriodicBooking' AND DivisionNr=" + lDivisionNr.ToString(), 0, wfEnumDataSources.wfDataSourceDB);
+				Int32 lBookingJournalID = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingJournalIDPeriodicBooking' AND DivisionNr=" + lDivisionNr.ToString(), 0, wfEnumDataSources.wfDataSourceData);
 				if (lBookingJournalID == 0) {
 					//Das Buchungsjournal für die Wiederkehrenden Buchungen ist nicht konfiguriert
 					oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Das Buchungsjournal für die Wiederkehrenden Buchungen ist nicht konfiguriert."));
@@ -147,7 +147,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 				return false;
 			}
 			//Nächsten Index ermitteln
-			Int32 lPosIndex = DataMethods.glGetDBValue(oClientInfo, "MAX(PosIndex)", "tdPeriodicBookingJournal", "PosID=" + lPosID.ToString(), 0, wfEnumDataSources.wfDataSourceDB);
+			Int32 lPosIndex = DataMethods.glGetDBValue(oClientInfo, "MAX(PosIndex)", "tdPeriodicBookingJournal", "PosID=" + lPosID.ToString(), 0, wfEnumDataSources.wfDataSourceData);
 			// PosIndex counts how often this template has been posted, across all periods; it
 			// makes the document and open-item numbers unique per run.
 			lPosIndex++;

@@ -47,7 +47,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 			bInit();
 
 			//Kopfdaten laden
-			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPos", "PosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceDB);
+			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPos", "PosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
 			if (rs.EOF) {
 				//Fehler beim Lesen der Buchungsposition
 				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Lesen der Buchungsposition"));
@@ -57,14 +57,14 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 
 			//Subaufbauten laden
 			if (bWithSub) {
-				rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPosSplit", "SessionPosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceDB);
+				rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPosSplit", "SessionPosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
 				while (!rs.EOF) {
 					SessionPosSplit oSplit = new SessionPosSplit();
 					DynamicObjectTools.gbInit(oSplit.oMember, rs);
 					oSplits.bAdd(oSplit, -1);
 					rs.MoveNext();
 				}
-				rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPosCostAcc", "SessionPosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceDB);
+				rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPosCostAcc", "SessionPosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
 				while (!rs.EOF) {
 					SessionPosCostAcc oPosCost = new SessionPosCostAcc();
 					DynamicObjectTools.gbInit(oPosCost.oMember, rs);
@@ -92,7 +92,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 			} else {
 				// A non-zero ID without a stored row is still inserted, which lets a copied or
 				// preassigned ID be saved as new.
-				bNew = !DataMethods.gbDBExists(oClientInfo, "PosID", "tdPeriodicBookingPos", "PosID=" + lPosID.ToString(), wfEnumDataSources.wfDataSourceDB);
+				bNew = !DataMethods.gbDBExists(oClientInfo, "PosID", "tdPeriodicBookingPos", "PosID=" + lPosID.ToString(), wfEnumDataSources.wfDataSourceData);
 			}
 
 			//Werte berechnen
@@ -107,13 +107,13 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 			if (bNew) {
 				// The 1=2 query returns no rows and is only used to get the table's columns for
 				// building the insert.
-				rs = DataMethods.grsGetDBRecordset(oClientInfo,"*", "tdPeriodicBookingPos", "1=2", "", "", wfEnumDataSources.wfDataSourceDB);
+				rs = DataMethods.grsGetDBRecordset(oClientInfo,"*", "tdPeriodicBookingPos", "1=2", "", "", wfEnumDataSources.wfDataSourceData);
 				DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oMember, rs, "", ref sFields, ref sValues);
 				rs.Close();
 				sSql = "INSERT INTO tdPeriodicBookingPos(" + sFields + ") VALUES(" + sValues + ")";
 				DataMethods2.glDBExecute(oClientInfo, sSql);
 			} else {
-				rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPos", "PosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceDB);
+				rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPos", "PosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
 				DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oMember, rs, "PosID", ref sValues);
 				rs.Close();
 				if (sValues.bIsNotNullOrEmpty()) DataMethods2.glDBUpdate(oClientInfo, "tdPeriodicBookingPos", sValues, "PosID=" + lPosID.ToString());
@@ -130,17 +130,17 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 						// was new.
 						bNew = true;
 					} else
-						bNew = !DataMethods.gbDBExists(oClientInfo, "SplitPosID", "tdPeriodicBookingPosSplit", "SplitPosID=" + oSplit.oMember.get_lProp("SplitPosID", 0).ToString(), wfEnumDataSources.wfDataSourceDB);
+						bNew = !DataMethods.gbDBExists(oClientInfo, "SplitPosID", "tdPeriodicBookingPosSplit", "SplitPosID=" + oSplit.oMember.get_lProp("SplitPosID", 0).ToString(), wfEnumDataSources.wfDataSourceData);
 					sFields = "";
 					sValues = "";
 					if (bNew) {
-						rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPosSplit", "1=2", "", "", wfEnumDataSources.wfDataSourceDB);
+						rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPosSplit", "1=2", "", "", wfEnumDataSources.wfDataSourceData);
 						DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oSplit.oMember, rs, "", ref sFields, ref sValues);
 						rs.Close();
 						sSql = "INSERT INTO tdPeriodicBookingPosSplit(" + sFields + ") VALUES(" + sValues + ")";
 						DataMethods2.glDBExecute(oClientInfo, sSql);
 					} else {
-						rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPosSplit", "SplitPosID=" + oSplit.oMember.get_lProp("SplitPosID", 0).ToString(), "", "", wfEnumDataSources.wfDataSourceDB);
+						rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPosSplit", "SplitPosID=" + oSplit.oMember.get_lProp("SplitPosID", 0).ToString(), "", "", wfEnumDataSources.wfDataSourceData);
 						DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oSplit.oMember, rs, "SplitPosID", ref sValues);
 						rs.Close();
 						if (sValues.bIsNotNullOrEmpty()) DataMethods2.glDBUpdate(oClientInfo, "tdPeriodicBookingPosSplit", sValues, "SplitPosID=" + oSplit.oMember.get_lProp("SplitPosID", 0).ToString());
@@ -163,17 +163,17 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 						oPosCost.oMember.set_Prop("PosID", RecordID.glGetNextRecordID(oClientInfo, "tdPeriodicBookingPosCostAcc"));
 						bNew = true;
 					} else
-						bNew = !DataMethods.gbDBExists(oClientInfo, "PosID", "tdPeriodicBookingPosCostAcc", "PosID=" + oPosCost.oMember.get_lProp("PosID", 0).ToString(), wfEnumDataSources.wfDataSourceDB);
+						bNew = !DataMethods.gbDBExists(oClientInfo, "PosID", "tdPeriodicBookingPosCostAcc", "PosID=" + oPosCost.oMember.get_lProp("PosID", 0).ToString(), wfEnumDataSources.wfDataSourceData);
 					sFields = "";
 					sValues = "";
 					if (bNew) {
-						rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPosCostAcc", "1=2", "", "", wfEnumDataSources.wfDataSourceDB);
+						rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPosCostAcc", "1=2", "", "", wfEnumDataSources.wfDataSourceData);
 						DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oPosCost.oMember, rs, "", ref sFields, ref sValues);
 						rs.Close();
 						sSql = "INSERT INTO tdPeriodicBookingPosCostAcc(" + sFields + ") VALUES(" + sValues + ")";
 						DataMethods2.glDBExecute(oClientInfo, sSql);
 					} else {
-						rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPosCostAcc", "PosID=" + oPosCost.oMember.get_lProp("PosID", 0).ToString(), "", "", wfEnumDataSources.wfDataSourceDB);
+						rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPosCostAcc", "PosID=" + oPosCost.oMember.get_lProp("PosID", 0).ToString(), "", "", wfEnumDataSources.wfDataSourceData);
 						DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oPosCost.oMember, rs, "PosID", ref sValues);
 						rs.Close();
 						if (sValues.bIsNotNullOrEmpty()) DataMethods2.glDBUpdate(oClientInfo, "tdPeriodicBookingPosCostAcc", sValues, "PosID=" + oPosCost.oMember.get_lProp("PosID", 0).ToString());

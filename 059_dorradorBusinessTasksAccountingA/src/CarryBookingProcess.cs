@@ -82,7 +82,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
                     if (lBookingPosPeriod == 0)
                     {
                         string sMessage = Dictionary.gsTranslate(oClientInfo, "Beim Zurücksetzen des alten Stapels sind Fehler aufgetreten.");
-                        oClientInfo.oErrors.bAdd(0, sMessage + StringFunctions.vbCrLf(), "", PublicEnums.wfEnumErrorTypes.wfErrorProcessing, -1);
+                        oClientInfo.oErrors.bAdd(0, sMessage + StringFunctions.vbCrLf(), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, -1);
                         return 0;
                     }
                     System.DateTime dtBookingDateCancel = Period.gdtPeriod2Date(oClientInfo, lBookingPosPeriod, true);

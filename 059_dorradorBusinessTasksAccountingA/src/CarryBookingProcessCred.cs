@@ -25,7 +25,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 
             bool hasData = false;
             FastString sb = new FastString();
-            frstSuppliers = DataMethods.gfrsGetFastRecordset(oClientInfo, "SupplierID", "tdSuppliers", "", "", "SupplierNumber", wfEnumDataSources.wfAllDatabases);
+            frstSuppliers = DataMethods.gfrsGetFastRecordset(oClientInfo, "SupplierID", "tdSuppliers", "", "", "SupplierNumber", wfEnumDataSources.wfDataSourceData);
 
             while (!frstSuppliers.EOF)
             {
@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
             // get the date of the last posting period and fill fiscalyear variables
             oParams["LastPeriod"] = DataMethods.glGetDBValue(oClientInfo, "Period", "tdPeriods",
 						"YearEndPeriod=0  AND Period > " + lFiscalYear + "000 AND Period < " + lFiscalYear + 
-						"999 ORDER BY Period Desc", 0, wfEnumDataSources.wfAllDatabases);
+						"999 ORDER BY Period Desc", 0, wfEnumDataSources.wfDataSourceData);
             // Opening period is the next year's first period, e.g. fiscal year 2023 gives period
             // 2024001.
             oParams["Period"] = ((lFiscalYear + 1).ToString() + "001").glCInt();
@@ -94,7 +94,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
             lDebitAcc = ClientValues.glGetClientValue(oClientInfo, "CarryBooking_DefaultAccountCredit", 0);
             // get the balances
             sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrencyUnit", "tdSuppliers", "SupplierID=" + lSupplierID,
-                                                  "", wfEnumDataSources.wfAllDatabases);
+                                                  "", wfEnumDataSources.wfDataSourceData);
             cAmount = Balance.gcGetAccountBalance(oClientInfo, lSupplierID, wfEnumAccountTypes.Supplier,
                                                  oClientInfo.oClientProperties.lDivisionNr, dtCarryDate, ref sCurrUnit);
             // get the internal balance

@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 
 
 			// Ist das angeforderte Jahr abgeschlossen ?
-			rsFiscalYearst = DataMethods.grsGetDBRecordset(oclientinfo, "IsClosed,DateClosed,UserClosed,Username", "tdYearsClosed left join tsDatabaseusers on tsDatabaseusers.UserInitials = tdYearsClosed.UserClosed", "YearNumber=" + lFiscalYear, "", "", PublicEnums.wfEnumDataSources.wfDataSourceServer);
+			rsFiscalYearst = DataMethods.grsGetDBRecordset(oclientinfo, "IsClosed,DateClosed,UserClosed,Username", "tdYearsClosed left join tsDatabaseusers on tsDatabaseusers.UserInitials = tdYearsClosed.UserClosed", "YearNumber=" + lFiscalYear, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (!rsFiscalYearst.EOF)
 			{
 				if (rsFiscalYearst["IsClosed"].bValue)
@@ -123,7 +123,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 			try
 			{
 				// Prüfen ob schon ein Jahr ist
-				lYearCloseIDt = DataMethods.glGetDBValue(oClientInfo, "YearCloseID", "tdYearsClosed", "YearNumber=" + lFiscalYear, 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+				lYearCloseIDt = DataMethods.glGetDBValue(oClientInfo, "YearCloseID", "tdYearsClosed", "YearNumber=" + lFiscalYear, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				if (lYearCloseIDt == 0)
 				{
@@ -220,7 +220,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 			// The range 2023000 < Period < 2023999 selects every period of year 2023, since the
 			// year is concatenated in front of three digits. Both ends are exclusive, so sequence
 			// 000 and 999 are never included.
-			Recordset rsPeriodst = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdPeriods", "Period > " + lFiscalYear + "000 AND Period < " + lFiscalYear + "999", "", "", PublicEnums.wfEnumDataSources.wfDataSourceServer);
+			Recordset rsPeriodst = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdPeriods", "Period > " + lFiscalYear + "000 AND Period < " + lFiscalYear + "999", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			string sMsgt;
 
 			while (!rsPeriodst.EOF)
@@ -276,7 +276,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 			// The balance configured for the division comes first, and the first balance of type 1
 			// is the fallback. If neither exists, the check fails and says so.
 			if (lBalanceIDt == 0)
-				lBalanceIDt = DataMethods.glGetDBValue(oclientinfo, "BalanceID", "tdBalances", "BalanceType=1", 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+				lBalanceIDt = DataMethods.glGetDBValue(oclientinfo, "BalanceID", "tdBalances", "BalanceType=1", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (lBalanceIDt == 0)
 			{
@@ -303,7 +303,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 			{
 				sClausePeriod = sClausePeriod.gsClauseAnd("YearEndPeriod=0");
 			}
-			lMainPeriodMax = DataMethods.glGetDBValue(oclientinfo, "MAX(Period)", "tdPeriods", sClausePeriod, 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+			lMainPeriodMax = DataMethods.glGetDBValue(oclientinfo, "MAX(Period)", "tdPeriods", sClausePeriod, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// The calculation starts at sequence 001 of the year; e.g. 2023 gives "2023001".
 			otElement.set_Prop("MainPeriodFrom", lFiscalYear + "001");
@@ -331,13 +331,13 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 						"tsTempBalanceResult INNER JOIN tdBalancePositions ON " +
 						" tdBalancePositions.BalancePosID = tsTempBalanceResult.BalancePosID",
 						"tsTempBalanceResult.BalanceID=" + lBalanceIDt + " AND PositionTree = '0001.0001.' " + " AND UserInitials = " + oclientinfo.oClientProperties.sCurrentUser.gs2Sql() + " order by PosIndex desc"
-						, 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+						, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			cPassivet = DataMethods.gcGetDBValue(oclientinfo, "MainValue",
 						"tsTempBalanceResult INNER JOIN tdBalancePositions ON " +
 						" tdBalancePositions.BalancePosID = tsTempBalanceResult.BalancePosID",
 						"tsTempBalanceResult.BalanceID=" + lBalanceIDt + " AND PositionTree = '0001.0002.' " + " AND UserInitials = " + oclientinfo.oClientProperties.sCurrentUser.gs2Sql() + " order by PosIndex desc"
-						, 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+						, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			cMainValuet = DataTypeFunctions.gcRound(cMainValuet, 2, DataTypeFunctions.wfEnumRoundMode.cHalfAway);
 			cPassivet = DataTypeFunctions.gcRound(cPassivet, 2, DataTypeFunctions.wfEnumRoundMode.cHalfAway);
@@ -361,7 +361,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 			}
 			else
 			{
-				sBalanceDesct = DataMethods.gsGetDBValue(oclientinfo, "BalanceDesc", "tdBalances", "BalanceID=" + lBalanceIDt, "", PublicEnums.wfEnumDataSources.wfDataSourceServer);
+				sBalanceDesct = DataMethods.gsGetDBValue(oclientinfo, "BalanceDesc", "tdBalances", "BalanceID=" + lBalanceIDt, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				sMsgt = Dictionary.gsTranslate(oclientinfo, "Geprüfte Bilanz: $3$ (Aktiva: $1$ = Passiva: $2$)");
 				sMsgt = StringFunctions.Replace(sMsgt, "$1$", DataTypeFunctions.gsCStr(cMainValuet), true);
@@ -385,11 +385,11 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 		private static bool mbCheckBookings(ClientInfo oclientinfo, int lFiscalYear)
 		{
 			string sMsgt;
-			int lYearCloseIDt = DataMethods.glGetDBValue(oclientinfo, "YearCloseID", "tdYearsClosed", "YearNumber=" + lFiscalYear, 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+			int lYearCloseIDt = DataMethods.glGetDBValue(oclientinfo, "YearCloseID", "tdYearsClosed", "YearNumber=" + lFiscalYear, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// This only tests that a CheckBookings requirement row exists; its IsChecked value is
 			// not read. If the year has no tdYearsClosed row, the id is 0 and no row matches.
-			if (!DataMethods.gbDBExists(oclientinfo, "YearCloseID", "tdYearsClosedRequirements", "RequirementKey='CheckBookings' and YearCloseID=" + lYearCloseIDt, PublicEnums.wfEnumDataSources.wfDataSourceServer))
+			if (!DataMethods.gbDBExists(oclientinfo, "YearCloseID", "tdYearsClosedRequirements", "RequirementKey='CheckBookings' and YearCloseID=" + lYearCloseIDt, PublicEnums.wfEnumDataSources.wfDataSourceData))
 			{
 				sMsgt = Dictionary.gsTranslate(oclientinfo, "Saldovortragsbuchungen aus dem Geschäftsjahr $1$ wurden noch nicht erstellt");
 				sMsgt = StringFunctions.Replace(sMsgt, "$1$", lFiscalYear, true);
@@ -413,10 +413,10 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 		{
 
 			string sMsgt;
-			int lYearCloseIDt = DataMethods.glGetDBValue(oclientinfo, "YearCloseID", "tdYearsClosed", "YearNumber=" + lFiscalYear, 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+			int lYearCloseIDt = DataMethods.glGetDBValue(oclientinfo, "YearCloseID", "tdYearsClosed", "YearNumber=" + lFiscalYear, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// Journale drucken
-			if (!DataMethods.gbDBExists(oclientinfo, "YearCloseID", "tdYearsClosedRequirements", "RequirementKey='CheckJournals' and YearCloseID=" + lYearCloseIDt, PublicEnums.wfEnumDataSources.wfDataSourceServer))
+			if (!DataMethods.gbDBExists(oclientinfo, "YearCloseID", "tdYearsClosedRequirements", "RequirementKey='CheckJournals' and YearCloseID=" + lYearCloseIDt, PublicEnums.wfEnumDataSources.wfDataSourceData))
 			{
 				if (!gbSetCheckMessage(oclientinfo, lFiscalYear, "CheckJournals", "", false))
 				{
@@ -429,7 +429,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 
 
 			// Kontenblätter drucken
-			if (!DataMethods.gbDBExists(oclientinfo, "YearCloseID", "tdYearsClosedRequirements", "RequirementKey='CheckAccounts' and YearCloseID=" + lYearCloseIDt, PublicEnums.wfEnumDataSources.wfDataSourceServer))
+			if (!DataMethods.gbDBExists(oclientinfo, "YearCloseID", "tdYearsClosedRequirements", "RequirementKey='CheckAccounts' and YearCloseID=" + lYearCloseIDt, PublicEnums.wfEnumDataSources.wfDataSourceData))
 			{
 				if (!gbSetCheckMessage(oclientinfo, lFiscalYear, "CheckAccounts", "", false))
 				{
@@ -442,10 +442,10 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 
 			// The year can be closed only after both print requirements have been ticked. A
 			// missing row counts as false.
-			if (!DataMethods.gbGetDBValue(oclientinfo, "IsChecked", "tdYearsClosedRequirements", "RequirementKey='CheckJournals' and YearCloseID=" + lYearCloseIDt, false, PublicEnums.wfEnumDataSources.wfDataSourceServer))
+			if (!DataMethods.gbGetDBValue(oclientinfo, "IsChecked", "tdYearsClosedRequirements", "RequirementKey='CheckJournals' and YearCloseID=" + lYearCloseIDt, false, PublicEnums.wfEnumDataSources.wfDataSourceData))
 				return false;
 
-			if (!DataMethods.gbGetDBValue(oclientinfo, "IsChecked", "tdYearsClosedRequirements", "RequirementKey='CheckAccounts' and YearCloseID=" + lYearCloseIDt, false, PublicEnums.wfEnumDataSources.wfDataSourceServer))
+			if (!DataMethods.gbGetDBValue(oclientinfo, "IsChecked", "tdYearsClosedRequirements", "RequirementKey='CheckAccounts' and YearCloseID=" + lYearCloseIDt, false, PublicEnums.wfEnumDataSources.wfDataSourceData))
 				return false;
 
 
@@ -455,7 +455,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 		private static bool mbAutoCloseYear(ClientInfo oclientinfo, int lFiscalYear)
 		{
 			string sMsgt;
-			Recordset rsPeriodst = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdPeriods", "Period > " + lFiscalYear + "000 AND Period < " + lFiscalYear + "999", "", "", PublicEnums.wfEnumDataSources.wfDataSourceServer);
+			Recordset rsPeriodst = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdPeriods", "Period > " + lFiscalYear + "000 AND Period < " + lFiscalYear + "999", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			while (!rsPeriodst.EOF)
 			{
@@ -497,7 +497,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 		{
 			// A single booking line in any period of the year is enough to block the automatic
 			// close, so only years without postings are closed automatically.
-			return DataMethods.gbDBExists(oclientinfo, "PosID", "tdBookingJournalPos", "BookingPeriod > " + lFiscalYear + "000 and BookingPeriod < " + lFiscalYear + "999", PublicEnums.wfEnumDataSources.wfDataSourceServer);
+			return DataMethods.gbDBExists(oclientinfo, "PosID", "tdBookingJournalPos", "BookingPeriod > " + lFiscalYear + "000 and BookingPeriod < " + lFiscalYear + "999", PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 
 
@@ -513,7 +513,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 			// lFirstOpenFiscalYear are returned, and 0 means no limit.
 			if (lFirstOpenFiscalYear != 0) sHaving = DataTools.gsClauseAnd(sHaving, "Period/1000 < " + lFirstOpenFiscalYear);
 			if (sHaving.bIsNotNullOrEmpty()) sHaving = " HAVING " + sHaving;
-			return DataMethods.grsGetDBRecordset(oClientInfo, "Period/1000 AS FiscalYear,min(IsClosed) as IsClosed", "tdPeriods left join tdYearsClosed on tdYearsClosed.YearNumber = tdPeriods.Period/1000", "", "Period/1000" + sHaving, "Period/1000", PublicEnums.wfEnumDataSources.wfDataSourceServer);
+			return DataMethods.grsGetDBRecordset(oClientInfo, "Period/1000 AS FiscalYear,min(IsClosed) as IsClosed", "tdPeriods left join tdYearsClosed on tdYearsClosed.YearNumber = tdPeriods.Period/1000", "", "Period/1000" + sHaving, "Period/1000", PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 
 		/// <summary>
@@ -531,7 +531,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 			{
 
 				// Prüfen ob schon ein Jahr ist
-				lYearCloseIDt = DataMethods.glGetDBValue(oClientInfo, "YearCloseID", "tdYearsClosed", "YearNumber=" + lFiscalYear, 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+				lYearCloseIDt = DataMethods.glGetDBValue(oClientInfo, "YearCloseID", "tdYearsClosed", "YearNumber=" + lFiscalYear, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				// New log entry
 				if (lYearCloseIDt == 0)

@@ -72,7 +72,7 @@ namespace dorrador.FrontendSystem.AspDialog
                     sSearchString = "DialogPath=" + DataTools.gsStr2Sql(sAwpPath);
                     // Custom parts are read in DialogIndex order, so each appended or prepended
                     // part's position depends on that order.
-                    rsXmlDialogs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsXmlDialogs", sSearchString, "", "DialogIndex", PublicEnums.wfEnumDataSources.wfMainDB);
+                    rsXmlDialogs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsXmlDialogs", sSearchString, "", "DialogIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     Boolean bModulePermission = default(Boolean);
                     Boolean bCustomDialog = false;
@@ -146,7 +146,7 @@ namespace dorrador.FrontendSystem.AspDialog
                             // Nested parts are keyed by the parent part's ActionSource and read
                             // from the second database. They are always appended and only need
                             // module permission, without an edition check.
-                            Recordset rsCustomXmlDialogs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsXmlDialogs", sSearchString, "", "DialogIndex", PublicEnums.wfEnumDataSources.wfSecondDB);
+                            Recordset rsCustomXmlDialogs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsXmlDialogs", sSearchString, "", "DialogIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                             while (!rsCustomXmlDialogs.EOF)
                             {

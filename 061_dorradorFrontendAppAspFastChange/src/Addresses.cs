@@ -39,7 +39,7 @@ namespace dorrador.FrontendApp.AspFastChange
         {
             string sTable = "tdAddresses";
             string sClause = msGetClause(oClientInfo);
-            lRecordCountTotal = DataMethods.glGetDBCount(oClientInfo, sTable, sClause, "1", Sys.Data.PublicEnums.wfEnumDataSources.dsDatabase);
+            lRecordCountTotal = DataMethods.glGetDBCount(oClientInfo, sTable, sClause, "1", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, "AddressID,AddressNumber,Matchcode",
                 sTable, sClause, "", "AddressNumber");

@@ -37,7 +37,7 @@ namespace dorrador.FrontendApp.AspFastChange
         {
             string sTable = "tdCustomers INNER JOIN tdAddresses ON tdCustomers.AddressID = tdAddresses.AddressID";
             string sClause = msGetClause(oClientInfo);
-            lRecordCountTotal = DataMethods.glGetDBCount(oClientInfo, sTable, sClause, "1", Sys.Data.PublicEnums.wfEnumDataSources.dsDatabase);
+            lRecordCountTotal = DataMethods.glGetDBCount(oClientInfo, sTable, sClause, "1", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, "tdCustomers.CustomerID, tdCustomers.CustomerNumber, tdAddresses.Matchcode",
                 sTable, sClause, "", "tdCustomers.CustomerNumber");

@@ -34,8 +34,8 @@ namespace dorrador.FrontendApp.AspFastChange
             string sCriteria;
             sTable = msGetTable(oClientInfo);
             sCriteria = msGetClause(oClientInfo);
-            lRecordCountTotal = DataMethods.glGetDBCount(oClientInfo, sTable, sCriteria, "1", PublicEnums.wfEnumDataSources.wfViewDirect);
-            return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, "tdProducts.ProductID, tdProducts.ProductNumber, tdProducts.Matchcode", sTable, sCriteria, "", "tdProducts.ProductNumber", PublicEnums.wfEnumDataSources.wfViewDirect);
+            lRecordCountTotal = DataMethods.glGetDBCount(oClientInfo, sTable, sCriteria, "1", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, "tdProducts.ProductID, tdProducts.ProductNumber, tdProducts.Matchcode", sTable, sCriteria, "", "tdProducts.ProductNumber", PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         public static Recordset grsSelectProducts(ClientInfo oClientInfo, int lTop)

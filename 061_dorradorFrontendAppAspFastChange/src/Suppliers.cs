@@ -38,9 +38,9 @@ namespace dorrador.FrontendApp.AspFastChange {
             var sTable = "tdSuppliers INNER JOIN tdAddresses ON tdSuppliers.AddressID = tdAddresses.AddressID";
             var sClause = msGetClause(oClientInfo);
 
-            lRecordCountTotal = oClientInfo.glGetDBCount(sTable, sClause, "1", PublicEnums.wfEnumDataSources.wfDataSourceDatabase);
+            lRecordCountTotal = oClientInfo.glGetDBCount(sTable, sClause, "1", PublicEnums.wfEnumDataSources.wfDataSourceData);
             return oClientInfo.grsGetDBRecordsetPage(lPage, lPageSize, "tdSuppliers.SupplierID, tdSuppliers.SupplierNumber, tdAddresses.Matchcode",
-                sTable, sClause, "", "tdSuppliers.SupplierNumber", PublicEnums.wfEnumDataSources.wfDataSourceDatabase);
+                sTable, sClause, "", "tdSuppliers.SupplierNumber", PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         public static Collection goShowChanges(ClientInfo oClientInfo, string sTitle, XmlDocument oXmlFields, bool bProcess = false) {

@@ -2031,7 +2031,7 @@ namespace dorrador.FrontendApp.AspHelpTools
             string tsURL = ClientValues.gsGetClientValue(oClientInfo, "OnlineHelp_WebServiceURL", "");
             if (string.IsNullOrEmpty(tsURL))
             {
-                tsURL = DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='OnlineHelpServerURL'", "", PublicEnums.wfEnumDataSources.wfDataSourceMain);
+                tsURL = DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='OnlineHelpServerURL'", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 ClientValues.gbSetClientValue(oClientInfo, "OnlineHelp_WebServiceURL", tsURL);
             }
             return tsURL;

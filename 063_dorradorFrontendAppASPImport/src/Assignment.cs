@@ -463,7 +463,7 @@ namespace dorrador.FrontendApp.ASPImport
             msSource.Append("</TD>");
             msSource.Append("</TR>");
 
-            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sKeyField + "," + sDescField, sTable, sClause, "", sOrderBy, PublicEnums.wfEnumDataSources.wfEnumDataSourcesCache);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sKeyField + "," + sDescField, sTable, sClause, "", sOrderBy, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rs.EOF)
             {
@@ -518,7 +518,7 @@ namespace dorrador.FrontendApp.ASPImport
             sbSource.Append("</TD>");
             sbSource.Append("</TR>");
 
-            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTable, sClause, "", "", PublicEnums.wfEnumDataSources.wfEnumDataSourcesCache);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTable, sClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rs.EOF)
             {
@@ -564,7 +564,7 @@ namespace dorrador.FrontendApp.ASPImport
             string sListType;
             bool IsRequired = false;
             XmlNode oAssign = oXMLAssignConfig.selectSingleNode("wfAssignment/wfList");
-            PublicEnums.wfEnumDataSources nSource = PublicEnums.wfEnumDataSources.wfEnumDataSourcesCache;
+            PublicEnums.wfEnumDataSources nSource = PublicEnums.wfEnumDataSources.wfDataSourceData;
 
             if (oAssign != null)
             {

@@ -14,7 +14,7 @@ namespace dorrador.FrontendApp.ASPImport
         {
             string sRet = string.Empty;
             // Names are filtered by import type and sorted by TemplateName.
-            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "TemplateName", "tdBaseImportTemplates", "ImportType=" + sImportType.gs2Sql(), "", "TemplateName", PublicEnums.wfEnumDataSources.daConfig);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "TemplateName", "tdBaseImportTemplates", "ImportType=" + sImportType.gs2Sql(), "", "TemplateName", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rs.EOF)
             {
@@ -32,7 +32,7 @@ namespace dorrador.FrontendApp.ASPImport
         public static bool gbExists(ClientInfo oClientInfo, string sFile)
         {
             // The check is against template names in the database, not against files on disk.
-            return DataMethods.gbDBExists(oClientInfo, "TemplateName", "tdBaseImportTemplates", "TemplateName=" + sFile.gs2Sql(), PublicEnums.wfEnumDataSources.daConfig);
+            return DataMethods.gbDBExists(oClientInfo, "TemplateName", "tdBaseImportTemplates", "TemplateName=" + sFile.gs2Sql(), PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
         //*************************************************************************
         //Speicher die Dialogeinstellung unter dem Namen
@@ -162,7 +162,7 @@ namespace dorrador.FrontendApp.ASPImport
             DynamicObject oConfigObject = new DynamicObject();
             // The template is looked up by name. A returned 0 means no row exists yet and leads to
             // an INSERT below.
-            int lTemplateID = DataMethods.glGetDBValue(oClientInfo, "TemplateID", "tdBaseImportTemplates", "TemplateName=" + sFile.gs2Sql(), 0, PublicEnums.wfEnumDataSources.daConfig);
+            int lTemplateID = DataMethods.glGetDBValue(oClientInfo, "TemplateID", "tdBaseImportTemplates", "TemplateName=" + sFile.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             oConfigObject.set_Prop("XML", oData.sString);
             oConfigObject.set_Prop("ImportType", sImportType);
             oConfigObject.set_Prop("File", sFile);
@@ -257,7 +257,7 @@ namespace dorrador.FrontendApp.ASPImport
             // An empty template name counts as success and changes no settings.
             if (sFile.bIsNullOrEmpty() == true) return true;
 
-            string sLoad = DataMethods.gsGetDBValue(oClientInfo, "TemplateData", "tdBaseImportTemplates", "TemplateName=" + DataTools.gsStr2Sql(sFile), "", PublicEnums.wfEnumDataSources.daConfig);
+            string sLoad = DataMethods.gsGetDBValue(oClientInfo, "TemplateData", "tdBaseImportTemplates", "TemplateName=" + DataTools.gsStr2Sql(sFile), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
         
             XmlDocument oDocument = new XmlDocument();
@@ -301,7 +301,7 @@ namespace dorrador.FrontendApp.ASPImport
         public static string gsExportFormat(ClientInfo oClientInfo, int lTemplateID)
         {
             // The stored XML is returned unchanged. An unknown ID gives "".
-            return DataMethods.gsGetDBValue(oClientInfo, "TemplateData", "tdBaseImportTemplates", "TemplateID=" + lTemplateID.ToString(), "", PublicEnums.wfEnumDataSources.daConfig);
+            return DataMethods.gsGetDBValue(oClientInfo, "TemplateData", "tdBaseImportTemplates", "TemplateID=" + lTemplateID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
         //*************************************************************************
         //liefert den Dateinamen der Hochgeladenen Datei

@@ -67,7 +67,7 @@ namespace dorrador.FrontendApp.ASPImport
 		{
 			// prüft, ob Template schon existiert
 			bool gbTemplateExistsRet = default;
-			gbTemplateExistsRet = DataMethods.gbDBExists(oClientInfo, "TemplateName", "tdBaseImportTemplates", "TemplateName=" + DataTools.gsStr2Sql(sFile),  wfEnumDataSources.wfDBODBC);
+			gbTemplateExistsRet = DataMethods.gbDBExists(oClientInfo, "TemplateName", "tdBaseImportTemplates", "TemplateName=" + DataTools.gsStr2Sql(sFile),  wfEnumDataSources.wfDataSourceData);
 			return gbTemplateExistsRet;
 		}
 		public bool gbSaveTemplate(ClientInfo oClientInfo, string sFile)
@@ -129,7 +129,7 @@ namespace dorrador.FrontendApp.ASPImport
 			lsXMLTemplateData += "</Products>";
 			loXMLLayout.loadXML(lsXMLTemplateData);
 			// DB einstarten - Record
-            int lTemplateID = DataMethods.glGetDBValue(oClientInfo, "TemplateID", "tdBaseImportTemplates", "TemplateName=" + DataTools.gsStr2Sql(sFile), 0, wfEnumDataSources.wfDBODBC);
+            int lTemplateID = DataMethods.glGetDBValue(oClientInfo, "TemplateID", "tdBaseImportTemplates", "TemplateName=" + DataTools.gsStr2Sql(sFile), 0, wfEnumDataSources.wfDataSourceData);
 			string lsSql = null;
             if (lTemplateID == 0) {
 				lTemplateID = RecordID.glGetNextRecordID(oClientInfo, "tdBaseImportTemplates");
@@ -144,7 +144,7 @@ namespace dorrador.FrontendApp.ASPImport
 			if ((sFile.bIsNullOrEmpty()))
 				return true;
 			// Template aus sFile laden
-			string lsXMLTemplateData = DataMethods.gsGetDBValue(oClientInfo, "TemplateData", "tdBaseImportTemplates", "TemplateName=" + DataTools.gsStr2Sql(sFile), "",  wfEnumDataSources.wfDBODBC);
+			string lsXMLTemplateData = DataMethods.gsGetDBValue(oClientInfo, "TemplateData", "tdBaseImportTemplates", "TemplateName=" + DataTools.gsStr2Sql(sFile), "",  wfEnumDataSources.wfDataSourceData);
 			XmlDocument loDoc = new XmlDocument();
 			loDoc.loadXML(lsXMLTemplateData);
 			XmlNode loProducts = loDoc.selectSingleNode("//Products");
@@ -166,7 +166,7 @@ namespace dorrador.FrontendApp.ASPImport
 			string gsGetTemplateListRet = default;
 			string lsList = string.Empty;
 			Recordset loRs = default;
-            loRs = DataMethods.grsGetDBRecordset(oClientInfo, "TemplateName", "tdBaseImportTemplates", "ImportType=" + DataTools.gsStr2Sql(sImportType), "", "TemplateName",  wfEnumDataSources.wfDBODBC);
+            loRs = DataMethods.grsGetDBRecordset(oClientInfo, "TemplateName", "tdBaseImportTemplates", "ImportType=" + DataTools.gsStr2Sql(sImportType), "", "TemplateName",  wfEnumDataSources.wfDataSourceData);
 			while (!loRs.EOF)
 			{
 				lsList += ";" + loRs.get_Fields("TemplateName").sValue;
@@ -216,10 +216,10 @@ namespace dorrador.FrontendApp.ASPImport
 		{
 			Collection moGetColTypesRet = default;
 			moGetColTypesRet = new Collection();
-			var rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "0=1", "", "",  wfEnumDataSources.wfDBODBC);
+			var rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "0=1", "", "",  wfEnumDataSources.wfDataSourceData);
 			foreach (Field loField in rs.Fields)
 				moGetColTypesRet.Add(DataTypeFunctions.gsCStr(((int) loField.Type).ToString() + ":" + loField.Size), "tdProducts." + loField.Name, -1, -1);
-			rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", "0=1", "", "",  wfEnumDataSources.wfDBODBC);
+			rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", "0=1", "", "",  wfEnumDataSources.wfDataSourceData);
 			foreach (Field loField in rs.Fields)
 				moGetColTypesRet.Add(DataTypeFunctions.gsCStr(((int) loField.Type).ToString() + ":" + loField.Size), "tdAttributeValues." + loField.Name, -1, -1);
 			return moGetColTypesRet;
@@ -862,7 +862,7 @@ namespace dorrador.FrontendApp.ASPImport
 						else
 						{
 							if (lsProductNumber.bIsNullOrEmpty())
-								lsProductNumber = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + llProductID, "", wfEnumDataSources.wfDBODBC);
+								lsProductNumber = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + llProductID, "", wfEnumDataSources.wfDataSourceData);
 							lsSQL = "UPDATE tdProducts SET " + lsUpdateFields + " WHERE ProductID=" + llProductID;
 						}
 
@@ -912,7 +912,7 @@ namespace dorrador.FrontendApp.ASPImport
 									string lsUnitDesc = StringFunctions.Trim(StringFunctions.Left(asFieldContent[llColumn], 50));
 									string lsUnitName = StringFunctions.gsCleanWordText(lsUnitDesc);
 									lsUnitName = StringFunctions.Left(lsUnitName, 10);
-									lsLookup = DataMethods.gsGetDBValue(oClientInfo, "UnitName", "tdWeightUnits", "UnitDesc=" + lsUnitDesc.gs2Sql() + " OR UnitName=" + lsUnitName.gs2Sql(), "", wfEnumDataSources.wfDBODBC);
+									lsLookup = DataMethods.gsGetDBValue(oClientInfo, "UnitName", "tdWeightUnits", "UnitDesc=" + lsUnitDesc.gs2Sql() + " OR UnitName=" + lsUnitName.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
 									if (lsLookup.bIsNullOrEmpty() && llIndex <= BasicFunctions.UBound(asReplFieldsAlt))
 										lsLookup = asReplFieldsAlt[llIndex];
 									if (lsLookup.bIsNullOrEmpty())
@@ -932,9 +932,9 @@ namespace dorrador.FrontendApp.ASPImport
 									}
 									else
 									{
-										lsLookup = DataMethods.gsGetDBValue(oClientInfo, "CountryID", "tdCountries", "IntraCountry=" + lsCountry.gs2Sql(), "", wfEnumDataSources.wfDBODBC);
+										lsLookup = DataMethods.gsGetDBValue(oClientInfo, "CountryID", "tdCountries", "IntraCountry=" + lsCountry.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
 										if (lsLookup.bIsNullOrEmpty())
-											lsLookup = DataMethods.gsGetDBValue(oClientInfo, "CountryID", "tdCountries", "CountryDesc=" + lsCountry.gs2Sql(), "", wfEnumDataSources.wfDBODBC);
+											lsLookup = DataMethods.gsGetDBValue(oClientInfo, "CountryID", "tdCountries", "CountryDesc=" + lsCountry.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
 									}
 									if (lsLookup.bIsNullOrEmpty())
 										lsSQL = StringFunctions.Replace(lsSQL, "'" + lsPlaceholder + "'", "NULL", true);
@@ -952,7 +952,7 @@ namespace dorrador.FrontendApp.ASPImport
 											lsLookup = string.Empty;
 									}
 									else
-										lsLookup = DataMethods.gsGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts", "AccountNumber=" + lsAccount.gs2Sql(), "", wfEnumDataSources.wfDBODBC);
+										lsLookup = DataMethods.gsGetDBValue(oClientInfo, "AccountID", "tdImpersonalAccounts", "AccountNumber=" + lsAccount.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
 									lsSQL = StringFunctions.Replace(lsSQL, lsPlaceholder, DataTypeFunctions.glCInt(lsLookup), true);
 								}
 								else if (lsPlaceholder == lsDefaultSalesBundleQuantity)
@@ -978,9 +978,9 @@ namespace dorrador.FrontendApp.ASPImport
 									else
 									{
 										if (int.TryParse(lsDivision, out llDivisionID))
-											llDivisionID = DataMethods.glGetDBValue(oClientInfo, "DivisionID", "tdDivisions", "DivisionID=" + llDivisionID, 0, wfEnumDataSources.wfDBODBC);
+											llDivisionID = DataMethods.glGetDBValue(oClientInfo, "DivisionID", "tdDivisions", "DivisionID=" + llDivisionID, 0, wfEnumDataSources.wfDataSourceData);
 										if (llDivisionID == 0)
-											llDivisionID = DataMethods.glGetDBValue(oClientInfo, "DivisionID", "tdDivisions", "DivisionDesc=" + lsDivision.gs2Sql(50), 0, wfEnumDataSources.wfDBODBC);
+											llDivisionID = DataMethods.glGetDBValue(oClientInfo, "DivisionID", "tdDivisions", "DivisionDesc=" + lsDivision.gs2Sql(50), 0, wfEnumDataSources.wfDataSourceData);
 									}
 									if (llDivisionID == 0)
 										lsSQL = StringFunctions.Replace(lsSQL, lsPlaceholder, "NULL", true);
@@ -1020,7 +1020,7 @@ namespace dorrador.FrontendApp.ASPImport
 											lsLookup = "";
 									}
 									else
-										lsLookup = DataMethods.gsGetDBValue(oClientInfo, "id", "tdIntraDeliveryTerms", lsRegion.gs2Sql() + " IN (number,name)", "", wfEnumDataSources.wfDBODBC);
+										lsLookup = DataMethods.gsGetDBValue(oClientInfo, "id", "tdIntraDeliveryTerms", lsRegion.gs2Sql() + " IN (number,name)", "", wfEnumDataSources.wfDataSourceData);
 									lsSQL = StringFunctions.Replace(lsSQL, lsPlaceholder, DataTypeFunctions.glCInt(lsLookup), true);
 								}
 								else if (lsPlaceholder == lsDefaultIntraCommodity)
@@ -1032,7 +1032,7 @@ namespace dorrador.FrontendApp.ASPImport
 									if (!string.IsNullOrEmpty(lsCommodity))
 									{
 										lsCommodity = lsCommodity.gs2Sql(10);
-										llCommodityID = DataMethods.glGetDBValue(oClientInfo, "id", "tdIntraCommodity", "number=" + lsCommodity, 0, wfEnumDataSources.wfDBODBC);
+										llCommodityID = DataMethods.glGetDBValue(oClientInfo, "id", "tdIntraCommodity", "number=" + lsCommodity, 0, wfEnumDataSources.wfDataSourceData);
 										if (llCommodityID == 0)
 										{
 											llCommodityID = RecordID.glGetNextRecordID(oClientInfo, "tdIntraCommodity");
@@ -1089,7 +1089,7 @@ namespace dorrador.FrontendApp.ASPImport
 									string lsWarehouse = StringFunctions.Trim(StringFunctions.Left(asFieldContent[llColumn], 50)).gs2Sql();
 									lsLookup = string.Empty;
 									if (lsWarehouse != "NULL")
-										lsLookup = DataMethods.gsGetDBValue(oClientInfo, "WarehouseID", "tdWarehouses", "WarehouseDesc=" + lsWarehouse, "", wfEnumDataSources.wfDBODBC);
+										lsLookup = DataMethods.gsGetDBValue(oClientInfo, "WarehouseID", "tdWarehouses", "WarehouseDesc=" + lsWarehouse, "", wfEnumDataSources.wfDataSourceData);
 									if (lsLookup.bIsNullOrEmpty() && llIndex <= BasicFunctions.UBound(asReplFieldsAlt))
 										lsLookup = asReplFieldsAlt[llIndex];
 									if (StringFunctions.Trim(lsLookup).bIsNullOrEmpty() && lsWarehouse != "NULL")
@@ -1143,7 +1143,7 @@ namespace dorrador.FrontendApp.ASPImport
 									string lsManufacturer = StringFunctions.Trim(StringFunctions.Left(asFieldContent[llColumn], 50)).gs2Sql();
 									lsLookup = string.Empty;
 									if (lsManufacturer != "NULL")
-										lsLookup = DataMethods.gsGetDBValue(oClientInfo, "ManufacturerID", "tdManufacturers", "ManufacturerName=" + lsManufacturer, "", wfEnumDataSources.wfDBODBC);
+										lsLookup = DataMethods.gsGetDBValue(oClientInfo, "ManufacturerID", "tdManufacturers", "ManufacturerName=" + lsManufacturer, "", wfEnumDataSources.wfDataSourceData);
 									if (lsLookup.bIsNullOrEmpty() && llIndex <= BasicFunctions.UBound(asReplFieldsAlt))
 										lsLookup = asReplFieldsAlt[llIndex];
 									if (StringFunctions.Trim(lsLookup).bIsNullOrEmpty() && lsManufacturer != "NULL")
@@ -1165,7 +1165,7 @@ namespace dorrador.FrontendApp.ASPImport
 								else if (lsPlaceholder == lsDefaultMainSupplier)
 								{
 									string lsSupplier = StringFunctions.Trim(StringFunctions.Left(asFieldContent[llColumn], 30)).gs2Sql();
-									lsLookup = DataMethods.gsGetDBValue(oClientInfo, "SupplierID", "tdSuppliers", "SupplierNumber=" + lsSupplier, "", wfEnumDataSources.wfDBODBC);
+									lsLookup = DataMethods.gsGetDBValue(oClientInfo, "SupplierID", "tdSuppliers", "SupplierNumber=" + lsSupplier, "", wfEnumDataSources.wfDataSourceData);
 									if (lsLookup.bIsNullOrEmpty())
 										lsLookup = asReplFieldsAlt[llIndex];
 									llSupplierID = DataTypeFunctions.glCInt(lsLookup);
@@ -1265,11 +1265,11 @@ namespace dorrador.FrontendApp.ASPImport
 								}
 								Recordset loRsOld = null;
 								if (bChangeLog && !bNewProduct)
-									loRsOld = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "ProductID=" + llProductID, "", "", wfEnumDataSources.wfDBODBC);
+									loRsOld = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "ProductID=" + llProductID, "", "", wfEnumDataSources.wfDataSourceData);
 								llSqlResult = DataMethods2.glDBExecute(oClientInfo, lsSQL);
 								Recordset loRsNew = null;
 								if (bChangeLog)
-									loRsNew = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "ProductID=" + llProductID, "", "", wfEnumDataSources.wfDBODBC);
+									loRsNew = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "ProductID=" + llProductID, "", "", wfEnumDataSources.wfDataSourceData);
 								if (llSqlResult != 0)
 								{
 									// Änderungsprotokoll
@@ -1292,7 +1292,7 @@ namespace dorrador.FrontendApp.ASPImport
 									if (productUnitFields.Count > 0)
 									{
 										QueryParams qpUnits = new QueryParams("ProductID", llProductID);
-										loRsNew = DataMethods.grsGetDBRecordsetPQ(oClientInfo, string.Join(",", productUnitFields.Keys) + ",BaseUnit,BaseDecimals", "tdProducts", "ProductID=@ProductID", qpUnits, "", "", wfEnumDataSources.wfDBODBC);
+										loRsNew = DataMethods.grsGetDBRecordsetPQ(oClientInfo, string.Join(",", productUnitFields.Keys) + ",BaseUnit,BaseDecimals", "tdProducts", "ProductID=@ProductID", qpUnits, "", "", wfEnumDataSources.wfDataSourceData);
 										string lsBaseUnit = loRsNew.get_Item("BaseUnit").sValue;
 										int llBaseDecimals = loRsNew.get_Item("BaseDecimals").lValue;
 										foreach (string lsUnitField in productUnitFields.Keys)
@@ -1364,7 +1364,7 @@ namespace dorrador.FrontendApp.ASPImport
 								if (lsAttrValuesRow.bIsNotNullOrEmpty())
 								{
 									QueryParams qpAttr = new QueryParams("ProductID", llProductID);
-									if (DataMethods.gbDBExistsPQ(oClientInfo, "EntityID", "tdAttributeValues", "EntityID=2000 AND RecordID=@ProductID", qpAttr, wfEnumDataSources.wfDBODBC))
+									if (DataMethods.gbDBExistsPQ(oClientInfo, "EntityID", "tdAttributeValues", "EntityID=2000 AND RecordID=@ProductID", qpAttr, wfEnumDataSources.wfDataSourceData))
 										llSqlResult = DataMethods2.glDBUpdatePQ(oClientInfo, "tdAttributeValues", lsAttrUpdateRow, "EntityID=2000 AND RecordID=@ProductID", qpAttr);
 									else
 									{
@@ -1402,9 +1402,9 @@ namespace dorrador.FrontendApp.ASPImport
 							{
 								QueryParams qpSupplier = new QueryParams("ProductID", llProductID);
 								qpSupplier.AddParamInt("SupplierID", llSupplierID);
-								if (!DataMethods.gbDBExistsPQ(oClientInfo, "ProductID", "tdProductSuppliers", "ProductID=@ProductID AND SupplierID=@SupplierID", qpSupplier, wfEnumDataSources.wfDBODBC))
+								if (!DataMethods.gbDBExistsPQ(oClientInfo, "ProductID", "tdProductSuppliers", "ProductID=@ProductID AND SupplierID=@SupplierID", qpSupplier, wfEnumDataSources.wfDataSourceData))
 								{
-									string lsCurrUnit = DataMethods.gsGetDBValuePQ(oClientInfo, "CurrencyUnit", "tdSuppliers", "SupplierID=@SupplierID", qpSupplier, "", wfEnumDataSources.wfDBODBC);
+									string lsCurrUnit = DataMethods.gsGetDBValuePQ(oClientInfo, "CurrencyUnit", "tdSuppliers", "SupplierID=@SupplierID", qpSupplier, "", wfEnumDataSources.wfDataSourceData);
 									qpSupplier.AddParamString("CurrUnit", lsCurrUnit);
 									DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdProductSuppliers (ProductID, SupplierID, CurrUnit) VALUES(@ProductID,@SupplierID,@CurrUnit)", qpSupplier);
 								}
@@ -1415,7 +1415,7 @@ namespace dorrador.FrontendApp.ASPImport
 							string lsInternalLanguage = GeneralProperties.gsGetGeneralProperty(oClientInfo, "InternalLanguage", "D", 0, 0);
 							if (!string.IsNullOrWhiteSpace(lsInternalLanguage))
 							{
-								if (DataMethods.gbDBExists(oClientInfo, "1", "tdProductDesc", "ProductID=" + llProductID + " AND Language=" + lsInternalLanguage.gs2Sql(), wfEnumDataSources.wfDBODBC))
+								if (DataMethods.gbDBExists(oClientInfo, "1", "tdProductDesc", "ProductID=" + llProductID + " AND Language=" + lsInternalLanguage.gs2Sql(), wfEnumDataSources.wfDataSourceData))
 									DataMethods2.glDBExecute(oClientInfo, "UPDATE tdProductDesc SET Name1=tdProducts.Name1, Name2=tdProducts.Name2  FROM tdProducts INNER JOIN tdProductDesc ON tdProducts.ProductID=tdProductDesc.ProductID WHERE(tdProductDesc.ProductID = " + llProductID + ") AND tdProductDesc.Language=" + DataTools.gsStr2Sql(lsInternalLanguage));
 							}
 							if (!mbInsertProductDesc(oClientInfo, llProductID, asFieldContent, "Name1", bConvertCRLF))
@@ -1465,7 +1465,7 @@ namespace dorrador.FrontendApp.ASPImport
 				return;
 			QueryParams qp = new QueryParams("ProductID", lProductID);
 			qp.AddParamString("Unit", sUnit);
-			if (DataMethods.gbDBExistsPQ(oClientInfo, "Unit", "tdProductUnits", "ProductID=@ProductID AND Unit=@Unit", qp, wfEnumDataSources.wfDBODBC))
+			if (DataMethods.gbDBExistsPQ(oClientInfo, "Unit", "tdProductUnits", "ProductID=@ProductID AND Unit=@Unit", qp, wfEnumDataSources.wfDataSourceData))
 				return;
 			qp.AddParamCurr("UnitConversion", cUnitConversion);
 			qp.AddParamInt("BaseDecimals", lBaseDecimals);
@@ -1491,7 +1491,7 @@ namespace dorrador.FrontendApp.ASPImport
 
 		private int mlGetProductIdFromProductNumber(ClientInfo oClientInfo, string sProductNumber)
 		{
-			return DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProducts", "ProductNumber=" + sProductNumber.gs2Sql(), 0, wfEnumDataSources.wfDBODBC);
+			return DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProducts", "ProductNumber=" + sProductNumber.gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
 		}
 
 		private int mlGetProductIdFromManufacturer(ClientInfo oClientInfo, int lManufacturerID, string sManufacturer, string sManufacturerNumber, string[] asReplace, string[] asFieldContent, string[] asReplFieldsAlt)
@@ -1509,7 +1509,7 @@ namespace dorrador.FrontendApp.ASPImport
 					if (asReplace[i] == sManufacturer)
 					{
 						int llColumn = Math.Abs(DataTypeFunctions.glCInt(StringFunctions.Mid(asReplace[i], 3, StringFunctions.Len(asReplace[i]) - 3)));
-						llManufacturerID = DataMethods.glGetDBValue(oClientInfo, "ManufacturerID", "tdManufacturers", "ManufacturerName=" + asFieldContent[llColumn].gs2Sql(), 0, wfEnumDataSources.wfDBODBC);
+						llManufacturerID = DataMethods.glGetDBValue(oClientInfo, "ManufacturerID", "tdManufacturers", "ManufacturerName=" + asFieldContent[llColumn].gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
 						if (llManufacturerID == 0 && i <= BasicFunctions.UBound(asReplFieldsAlt))
 							llManufacturerID = DataTypeFunctions.glCInt(asReplFieldsAlt[i]);
 						break;
@@ -1531,9 +1531,9 @@ namespace dorrador.FrontendApp.ASPImport
 				if (lsManufacturerNumber.bIsNotNullOrEmpty())
 				{
 					string lsWhere = "ManufacturerID=" + llManufacturerID + " AND ManufacturerNumber=" + lsManufacturerNumber.gs2Sql();
-					llProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProducts", DataTools.gsClauseAnd(lsWhere, "Inactive=0"), 0, wfEnumDataSources.wfDBODBC);
+					llProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProducts", DataTools.gsClauseAnd(lsWhere, "Inactive=0"), 0, wfEnumDataSources.wfDataSourceData);
 					if (llProductID == 0)
-						llProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProducts", lsWhere, 0, wfEnumDataSources.wfDBODBC);
+						llProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProducts", lsWhere, 0, wfEnumDataSources.wfDataSourceData);
 					DynamicObject loEventObject = new DynamicObject();
 					loEventObject.set_Prop("ProductID", llProductID);
 					loEventObject.set_Prop("ManufacturerID", llManufacturerID);
@@ -1576,7 +1576,7 @@ namespace dorrador.FrontendApp.ASPImport
 						if (string.IsNullOrEmpty(lsWarehouse))
 							llWarehouseID = 0;
 						else
-							llWarehouseID = DataMethods.glGetDBValue(oClientInfo, "WarehouseID", "tdWarehouses", "WarehouseDesc=" + lsWarehouse.gs2Sql(), 0, wfEnumDataSources.wfDBODBC);
+							llWarehouseID = DataMethods.glGetDBValue(oClientInfo, "WarehouseID", "tdWarehouses", "WarehouseDesc=" + lsWarehouse.gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
 						if (llWarehouseID == 0)
 							llWarehouseID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(loChild.parentNode().xml, "txt_" + lsField, ""));
 						if (llWarehouseID == 0 && !string.IsNullOrEmpty(lsWarehouse))
@@ -1598,14 +1598,14 @@ namespace dorrador.FrontendApp.ASPImport
 					}
 					if (!string.IsNullOrEmpty(lsValue))
 					{
-						bool bDivisionDependency = DataMethods.gbGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", lsWhere, false, wfEnumDataSources.wfDBODBC);
+						bool bDivisionDependency = DataMethods.gbGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", lsWhere, false, wfEnumDataSources.wfDataSourceData);
 						if (bDivisionDependency)
 						{
-							Recordset loRs = DataMethods.grsGetDBRecordset(oClientInfo, "DivisionID", "tdDivisions", "", "", "", wfEnumDataSources.wfDBODBC);
+							Recordset loRs = DataMethods.grsGetDBRecordset(oClientInfo, "DivisionID", "tdDivisions", "", "", "", wfEnumDataSources.wfDataSourceData);
 							while (!loRs.EOF)
 							{
 								string lsDivision = loRs.get_Item(0).lValue.ToString();
-								if (DataMethods.gbDBExists(oClientInfo, "ProductID", "tdProductStockInfo", lsWhere + " AND DivisionNr=" + lsDivision, wfEnumDataSources.wfDBODBC))
+								if (DataMethods.gbDBExists(oClientInfo, "ProductID", "tdProductStockInfo", lsWhere + " AND DivisionNr=" + lsDivision, wfEnumDataSources.wfDataSourceData))
 								{
 									string lsUpdate = lsField + "=" + DataTypeFunctions.gcCCur(lsValue).gs2Sql();
 									DataMethods2.glDBUpdate(oClientInfo, "tdProductStockInfo", lsUpdate, lsWhere + " AND DivisionNr=" + lsDivision);
@@ -1619,7 +1619,7 @@ namespace dorrador.FrontendApp.ASPImport
 							}
 							loRs.Close();
 						}
-						if (DataMethods.gbDBExists(oClientInfo, "ProductID", "tdProductStockInfo", lsWhere + " AND DivisionNr=0", wfEnumDataSources.wfDBODBC))
+						if (DataMethods.gbDBExists(oClientInfo, "ProductID", "tdProductStockInfo", lsWhere + " AND DivisionNr=0", wfEnumDataSources.wfDataSourceData))
 						{
 							string lsUpdate = lsField + "=" + DataTypeFunctions.gcCCur(lsValue).gs2Sql();
 							DataMethods2.glDBUpdate(oClientInfo, "tdProductStockInfo", lsUpdate, lsWhere + " AND DivisionNr=0");
@@ -1796,7 +1796,7 @@ namespace dorrador.FrontendApp.ASPImport
 								DataMethods2.glDBExecute(oClientInfo, lsSql);
 								if (bChangeLog)
 								{
-									string lsPriceListDesc = DataMethods.gsGetDBValue(oClientInfo, "PriceListDesc", "tdPriceLists", "PriceListID=" + llPriceListID, "", wfEnumDataSources.wfDBODBC);
+									string lsPriceListDesc = DataMethods.gsGetDBValue(oClientInfo, "PriceListDesc", "tdPriceLists", "PriceListID=" + llPriceListID, "", wfEnumDataSources.wfDataSourceData);
 									ChangeLogMethods.gbWriteChangeLogChange(oClientInfo, "Products", lProductID.ToString(), "", "Einzelpreis " + lsPriceListDesc, "", StringFunctions.Format(lcPrice, "#,##0.00##"));
 								}
 							}
@@ -2062,10 +2062,10 @@ namespace dorrador.FrontendApp.ASPImport
 									if (lsUnitName.bIsNullOrEmpty())
 										continue;
 									QueryParams qpUnit = new QueryParams("UnitName", lsUnitName);
-									string lsUnit = DataMethods.gsGetDBValuePQ(oClientInfo, "UnitName", "tdUnits", "UnitName=@UnitName", qpUnit, "", wfEnumDataSources.wfDBODBC);
+									string lsUnit = DataMethods.gsGetDBValuePQ(oClientInfo, "UnitName", "tdUnits", "UnitName=@UnitName", qpUnit, "", wfEnumDataSources.wfDataSourceData);
 									qpUnit.AddParamString("UnitDesc", lsValue);
 									if (lsUnit.bIsNullOrEmpty())
-										lsUnit = DataMethods.gsGetDBValuePQ(oClientInfo, "UnitName", "tdUnits", "UnitDesc=@UnitDesc", qpUnit, "", wfEnumDataSources.wfDBODBC);
+										lsUnit = DataMethods.gsGetDBValuePQ(oClientInfo, "UnitName", "tdUnits", "UnitDesc=@UnitDesc", qpUnit, "", wfEnumDataSources.wfDataSourceData);
 									if (lsUnit.bIsNullOrEmpty())
 									{
 										string lsUnitSql = "INSERT INTO tdUnits(UnitName,UnitDesc) VALUES(@UnitName,@UnitDesc)";
@@ -2077,7 +2077,7 @@ namespace dorrador.FrontendApp.ASPImport
 									}
 									qpUnit = new QueryParams("UnitName", lsUnit);
 									qpUnit.AddParamInt("ProductID", lProductID);
-									if (DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdProductUnits", "ProductID=@ProductID AND Unit=@UnitName", qpUnit, wfEnumDataSources.wfDBODBC) || DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdProducts", "ProductID=@ProductID AND BaseUnit=@UnitName", qpUnit, wfEnumDataSources.wfDBODBC))
+									if (DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdProductUnits", "ProductID=@ProductID AND Unit=@UnitName", qpUnit, wfEnumDataSources.wfDataSourceData) || DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdProducts", "ProductID=@ProductID AND BaseUnit=@UnitName", qpUnit, wfEnumDataSources.wfDataSourceData))
 										DataMethods2.glDBUpdatePQ(oClientInfo, "tdProductSuppliers", asName[1] + "=@UnitName", lsWhere, qpUnit);
 									else
 									{
@@ -2249,7 +2249,7 @@ namespace dorrador.FrontendApp.ASPImport
 								}
 								qp.AddParamString("Language", lsLanguage);
 								qp.AddParamString("Content", lsContent);
-								if (DataMethods.gbDBExistsPQ(oClientInfo, "ProductID", "tdProductDesc", lsWhere, qp, wfEnumDataSources.wfDBODBC))
+								if (DataMethods.gbDBExistsPQ(oClientInfo, "ProductID", "tdProductDesc", lsWhere, qp, wfEnumDataSources.wfDataSourceData))
 									DataMethods2.glDBUpdatePQ(oClientInfo, "tdProductDesc", sFieldName + "=@Content", lsWhere, qp);
 								else
 								{
@@ -2272,7 +2272,7 @@ namespace dorrador.FrontendApp.ASPImport
 		{
 			string lsResult;
 			string lsAttribute = StringFunctions.Replace(sFieldAttr, "tdAttributeValues.Attr_", "", true);
-			int llAttributeType = DataMethods.glGetDBValue(oClientInfo, "AttributeType", "tdAttributes", "AttributeName=" + DataTools.gsStr2Sql(lsAttribute), 0, wfEnumDataSources.wfDBODBC);
+			int llAttributeType = DataMethods.glGetDBValue(oClientInfo, "AttributeType", "tdAttributes", "AttributeName=" + DataTools.gsStr2Sql(lsAttribute), 0, wfEnumDataSources.wfDataSourceData);
 			switch (llAttributeType)
 			{
 				case 0:
@@ -2305,7 +2305,7 @@ namespace dorrador.FrontendApp.ASPImport
 			string lsValue = StringFunctions.Trim(StringFunctions.Left(sAttributeValue, lLength));
 			QueryParams qp = new QueryParams("Name", sAttribute);
 			qp.AddParamString("Value", lsValue);
-			if (!DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdAttributesLists", "AttributeName=@Name AND ListValue=@Value", qp, wfEnumDataSources.wfDBODBC))
+			if (!DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdAttributesLists", "AttributeName=@Name AND ListValue=@Value", qp, wfEnumDataSources.wfDataSourceData))
 			{
 				try
 				{
@@ -2375,7 +2375,7 @@ namespace dorrador.FrontendApp.ASPImport
 				return "";
 			sContent = StringFunctions.Trim(StringFunctions.Left(sContent, 50));
 			QueryParams qp = new QueryParams("ColDesc", sContent);
-			string lsKey = DataMethods.gsGetDBValuePQ(oClientInfo, sColKey, sTable, sColDesc + "=@ColDesc", qp, "", wfEnumDataSources.wfDBODBC);
+			string lsKey = DataMethods.gsGetDBValuePQ(oClientInfo, sColKey, sTable, sColDesc + "=@ColDesc", qp, "", wfEnumDataSources.wfDataSourceData);
 			if (string.IsNullOrEmpty(lsKey))
 			{
 				lsKey = StringFunctions.gsCleanWordText(sContent);
@@ -2383,7 +2383,7 @@ namespace dorrador.FrontendApp.ASPImport
 				if (!string.IsNullOrEmpty(lsKey))
 				{
 					qp.AddParamString("ColKey", lsKey);
-					string lsExisting = DataMethods.gsGetDBValuePQ(oClientInfo, sColKey, sTable, sColKey + "=@ColKey", qp, "", wfEnumDataSources.wfDBODBC);
+					string lsExisting = DataMethods.gsGetDBValuePQ(oClientInfo, sColKey, sTable, sColKey + "=@ColKey", qp, "", wfEnumDataSources.wfDataSourceData);
 					if (string.IsNullOrEmpty(lsExisting))
 					{
 						DataMethods2.glDBExecutePQ(oClientInfo, "Insert Into " + sTable + "(" + sColKey + "," + sColDesc + ") Values(@ColKey,@ColDesc)", qp);
@@ -2402,7 +2402,7 @@ namespace dorrador.FrontendApp.ASPImport
 			if (string.IsNullOrEmpty(sContent))
 				return 0;
 			QueryParams qp = new QueryParams("ColDesc", sContent);
-			int llKey = DataMethods.glGetDBValuePQ(oClientInfo, sColKey, sTable, sColDesc + "=@ColDesc", qp, 0, wfEnumDataSources.wfDBODBC);
+			int llKey = DataMethods.glGetDBValuePQ(oClientInfo, sColKey, sTable, sColDesc + "=@ColDesc", qp, 0, wfEnumDataSources.wfDataSourceData);
 			if (llKey == 0)
 			{
 				llKey = RecordID.glGetNextRecordID(oClientInfo, sTable);
@@ -2419,9 +2419,9 @@ namespace dorrador.FrontendApp.ASPImport
 			if (string.IsNullOrEmpty(sContent))
 				return 0;
 			QueryParams qp = new QueryParams("ColDesc", sContent);
-			int llCatalogID = DataMethods.glGetDBValuePQ(oClientInfo, "CatalogID", "tdProductCatalogs", "CatalogName=@ColDesc", qp, 0, wfEnumDataSources.wfDBODBC);
+			int llCatalogID = DataMethods.glGetDBValuePQ(oClientInfo, "CatalogID", "tdProductCatalogs", "CatalogName=@ColDesc", qp, 0, wfEnumDataSources.wfDataSourceData);
 			if (llCatalogID == 0)
-				llCatalogID = DataMethods.glGetDBValuePQ(oClientInfo, "CatalogID", "tdProductCatalogs", "CatalogDesc=@ColDesc", qp, 0, wfEnumDataSources.wfDBODBC);
+				llCatalogID = DataMethods.glGetDBValuePQ(oClientInfo, "CatalogID", "tdProductCatalogs", "CatalogDesc=@ColDesc", qp, 0, wfEnumDataSources.wfDataSourceData);
 			if (llCatalogID == 0)
 			{
 				llCatalogID = RecordID.glGetNextRecordID(oClientInfo, "tdProductCatalogs");

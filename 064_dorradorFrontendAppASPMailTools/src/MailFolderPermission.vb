@@ -32,7 +32,7 @@ Public Class MailFolderPermission
 
     Private Shared Function mlGetMailFolderID(ByVal oClientInfo As ClientInfo, ByVal lMailID As Integer) As Integer
         If lMailID <> 0 Then
-            Return glGetDBValue(oClientInfo, "FolderID", "tdMailInfos", "MailID=" & lMailID, 0, PublicEnums.wfEnumDataSources.wfCustomerDB)
+            Return glGetDBValue(oClientInfo, "FolderID", "tdMailInfos", "MailID=" & lMailID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
         Else
             Return 0
         End If

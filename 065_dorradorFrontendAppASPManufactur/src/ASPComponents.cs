@@ -111,7 +111,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                 sSQL = "SELECT * FROM tdComponentPos WHERE ComponentID=" + lParentID + " AND ParentID =0 ORDER BY PosIndex";
             else
                 sSQL = "SELECT * FROM tdComponentPos WHERE ParentID=" + lParentID + " ORDER BY PosIndex";
-            rstNodes = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, wfEnumDataSources.wfCompactDB);
+            rstNodes = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, wfEnumDataSources.wfDataSourceData);
 
             while (!rstNodes.EOF)
             {
@@ -119,7 +119,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                 currentIsStock = DataMethods.gbGetDBValue(oClientInfo, "IsStock", "tdProducts p INNER JOIN tdProductTypes pt " +
                                                           "ON p.ProductType=pt.ProductTypeID", 
                                                           "p.ProductID=" + rstNodes.get_Item("ReferenceKeyID").lValue, false, 
-                                                           wfEnumDataSources.wfCompactDB);
+                                                           wfEnumDataSources.wfDataSourceData);
 
                 bool isBelowMinStock = false;
                 decimal cTempQuantity = 0;
@@ -150,7 +150,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                     // be checked against its combined demand.
                     cProductQuantity = DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseQuantity)", "tdComponentPos", "ComponentID=" + rstNodes.get_Item("ComponentID").cValue + " AND ComponentPosTypeID="
                                                                 + rstNodes.get_Item("ComponentPosTypeID").lValue + " AND ReferenceKeyID=" + rstNodes.get_Item("ReferenceKeyID").lValue +
-                                                                " AND ReferenceKeyVariantID=" + rstNodes.get_Item("ReferenceKeyVariantID").lValue, decimal.Zero, wfEnumDataSources.wfCompactDB);
+                                                                " AND ReferenceKeyVariantID=" + rstNodes.get_Item("ReferenceKeyVariantID").lValue, decimal.Zero, wfEnumDataSources.wfDataSourceData);
                     // When the combined demand exceeds this row's own base quantity, the demand is
                     // converted into the position unit and scaled. isBelowMinStock then adds it to
                     // the text in brackets.
@@ -275,7 +275,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                     // found, the lookup yields 0 and the recursive call returns nothing.
                     lComponentID = DataMethods.glGetDBValue(oClientInfo, "ComponentID", "tdComponents", "ProductID=" + rstNodes.get_Fields("ReferenceKeyID").lValue
                                                             + " AND VariantID=" + rstNodes.get_Fields("ReferenceKeyVariantID").lValue
-                                                            + " AND VersionID=" + rstNodes.get_Fields("ReferenceKeyVersionID").lValue, 0, wfEnumDataSources.wfCompactDB);
+                                                            + " AND VersionID=" + rstNodes.get_Fields("ReferenceKeyVersionID").lValue, 0, wfEnumDataSources.wfDataSourceData);
                     // The referenced component is expanded from its root positions as a fixed
                     // subtree, and this position's ID becomes lParentPosID for the IDs inside it.
                     sbNodeChilds.bAppend(GetComponentNodes(oClientInfo, lComponentID, bRootCall: true, bIsFixed: true, lParentPosID: rstNodes.get_Fields("ComponentPosID").lValue, 
@@ -308,7 +308,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
         }
         public static string sGetIconPath(ClientInfo oClientInfo, int lComponentPosTypeID)
         {
-            return DataMethods.gsGetDBValueCache(oClientInfo, "TreeIconPath", "tdComponentPosTypes", "ComponentPosTypeID=" + lComponentPosTypeID, "", wfEnumDataSources.wfCompactDB);
+            return DataMethods.gsGetDBValueCache(oClientInfo, "TreeIconPath", "tdComponentPosTypes", "ComponentPosTypeID=" + lComponentPosTypeID, "", wfEnumDataSources.wfDataSourceData);
         }
     }
 }

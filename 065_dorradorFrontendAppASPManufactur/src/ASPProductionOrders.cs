@@ -34,7 +34,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                 "ProductionOrderPosID=" + lProductionOrderPosID,
                 "",
                 "",
-                PublicEnums.wfEnumDataSources.wfDirectOnly
+                PublicEnums.wfEnumDataSources.wfDataSourceData
             );
 
 
@@ -131,7 +131,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                 " WHERE MainProductionOrderID=" + lParentID;
             // The query lists the orders whose MainProductionOrderID is this parent. Each of them
             // is recursed into, so a cycle in MainProductionOrderID would never end.
-            oRSProductionOrders = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDirectOnly);
+            oRSProductionOrders = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oRSProductionOrders.EOF)
             {
                 cOutputXML.bAppend("<TreeViewNode>" + StringFunctions.vbCrLf() +
@@ -227,7 +227,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                     " ORDER BY PosIndex";
 
 
-            oRSProductionOrderPos = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDirectOnly);
+            oRSProductionOrderPos = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oRSProductionOrderPos.EOF)
             {
                 // welche die Status Extern-Produzieren oder Extern Bearbeitung haben , sind im Erzeugnistree in der Farbe grün (anstatt rot) zu markieren.
@@ -326,7 +326,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
 
                     // If lPORefID is 0, which happens when bRefPA alone led here, the lookup finds
                     // no order and no prefix is added.
-                    string sRefNr = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + lPORefID, "", PublicEnums.wfEnumDataSources.wfDirectOnly);
+                    string sRefNr = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + lPORefID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sRefNr.bIsNotNullOrEmpty())
                         sRefNr = sRefNr + "-";
 
@@ -373,7 +373,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                 {
                     // The context menu name is "Context" plus the entity name of the position
                     // type, taken from the cached lookup.
-                    string sEntityName = DataMethods.gsGetDBValueCache(oClientInfo, "EntityName", "tdComponentPosTypes", "ComponentPosTypeID=" + oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue, "", PublicEnums.wfEnumDataSources.wfDirectOnly);
+                    string sEntityName = DataMethods.gsGetDBValueCache(oClientInfo, "EntityName", "tdComponentPosTypes", "ComponentPosTypeID=" + oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     cOutputXML.bAppend("<ContextMenu>Context" + sEntityName + "</ContextMenu>");
                 }
 

@@ -116,7 +116,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                             // One lookup per component and position. If no tdCustomReports row is
                             // found, lPrintIdent keeps its value from the previous position, which
                             // starts at 0.
-                            rsComponents = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCustomReports", "ReportID=" + oPrintPosDesign.oMember.get_lProp("ReportID", 0), "", "", PublicEnums.wfEnumDataSources.wfDBQueryDataSource);
+                            rsComponents = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCustomReports", "ReportID=" + oPrintPosDesign.oMember.get_lProp("ReportID", 0), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                             if (!(rsComponents.EOF))
                             {
@@ -162,7 +162,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                                     //Bezeichnung, etc
                                     Print oReportTemp = new Print();
                                     oReportTemp.gbNew(oClientInfo, oPrintPosDesign.oMember.get_lProp("ReportID", 0), 0, DataFunctions.wfDesignModeEnum.wfDesignMode);
-                                    string sTableColsMapping = "<txtOrderNumberFromExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + lProductionOrderID, "", PublicEnums.wfEnumDataSources.wfDBQueryDataSource) + "</txtOrderNumberFromExt><txtOrderNumberToExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + lProductionOrderID, "", PublicEnums.wfEnumDataSources.wfDBQueryDataSource) + "</txtOrderNumberToExt>";
+                                    string sTableColsMapping = "<txtOrderNumberFromExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + lProductionOrderID, "", PublicEnums.wfEnumDataSources.wfDataSourceData) + "</txtOrderNumberFromExt><txtOrderNumberToExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + lProductionOrderID, "", PublicEnums.wfEnumDataSources.wfDataSourceData) + "</txtOrderNumberToExt>";
                                     oReportTemp.sReportParamsXML = "<DlgParams>" + "<txtOrderPrintQuantity>" + cPrintQuantity + "</txtOrderPrintQuantity>" + "<txtPrintMode>-1</txtPrintMode>" + "<txtSubPO>0</txtSubPO>" + sTableColsMapping + "<txtOrderNumber>" + lProductionOrderID.ToString() + "</txtOrderNumber></DlgParams>";
                                     oPrint.bAdd(oReportTemp, -1);
                                     bFirstPortrait = true;
@@ -180,7 +180,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                                 }
                                 Print oReportTemp = new Print();
                                 oReportTemp.gbNew(oClientInfo, oPrintPosDesign.oMember.get_lProp("ReportID", 0), 0, DataFunctions.wfDesignModeEnum.wfDesignMode);
-                                string sTableColsMapping = "<txtOrderNumberFromExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + oComponent.get_lProp("ProductionOrderID", 0), "", PublicEnums.wfEnumDataSources.wfDBQueryDataSource) + "</txtOrderNumberFromExt><txtOrderNumberToExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + oComponent.get_lProp("ProductionOrderID", 0), "", PublicEnums.wfEnumDataSources.wfDBQueryDataSource) + "</txtOrderNumberToExt>";
+                                string sTableColsMapping = "<txtOrderNumberFromExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + oComponent.get_lProp("ProductionOrderID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData) + "</txtOrderNumberFromExt><txtOrderNumberToExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + oComponent.get_lProp("ProductionOrderID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData) + "</txtOrderNumberToExt>";
                                 oReportTemp.sReportParamsXML = "<DlgParams>" + "<txtOrderPrintQuantity>" + cPrintQuantity + "</txtOrderPrintQuantity>" + "<txtPrintMode>-1</txtPrintMode>" + "<txtSubPO>0</txtSubPO>" + sTableColsMapping + "<txtOrderPosID>" + oComponent.get_lProp("ProductionOrderPosID", 0) + "</txtOrderPosID>" + "<txtOrderNumber>" + oComponent.get_lProp("ProductionOrderID", 0) + "</txtOrderNumber></DlgParams>";
                                 oPrint.bAdd(oReportTemp, -1);
                             }
@@ -201,7 +201,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                 colComponents = BusinessTasks.Manufacturing.ProductionOrders.Functions.gcolGetPlainProductionOrderMembers(oClientInfo, lProductionOrderID, lProductionOrderPosID, cPrintQuantity, BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosTypePosInvoicable, false, false, false, true);
                 foreach (ProductionOrderPrintPosDesign oPrintPosDesign in this.PrintPositions)
                 {
-                    rsComponents = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCustomReports", "ReportID=" + oPrintPosDesign.oMember.get_lProp("ReportID", 0), "", "", PublicEnums.wfEnumDataSources.wfDBQueryDataSource);
+                    rsComponents = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCustomReports", "ReportID=" + oPrintPosDesign.oMember.get_lProp("ReportID", 0), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (!(rsComponents.EOF))
                     {
@@ -255,7 +255,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                     {
                         //Bezeichnung, etc
                         Print oReportTemp = new Print();
-                        string sTableColsMapping = "<txtOrderNumberFromExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + lProductionOrderID, "", PublicEnums.wfEnumDataSources.wfDBQueryDataSource) + "</txtOrderNumberFromExt><txtOrderNumberToExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + lProductionOrderID, "", PublicEnums.wfEnumDataSources.wfDBQueryDataSource) + "</txtOrderNumberToExt>";
+                        string sTableColsMapping = "<txtOrderNumberFromExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + lProductionOrderID, "", PublicEnums.wfEnumDataSources.wfDataSourceData) + "</txtOrderNumberFromExt><txtOrderNumberToExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + lProductionOrderID, "", PublicEnums.wfEnumDataSources.wfDataSourceData) + "</txtOrderNumberToExt>";
                         oReportTemp.gbNew(oClientInfo, oPrintPosDesign.oMember.get_lProp("ReportID", 0), 0, DataFunctions.wfDesignModeEnum.wfDesignMode);
                         oReportTemp.sReportParamsXML = "<DlgParams><txtOrderPrintQuantity>" + cPrintQuantity + "</txtOrderPrintQuantity>" + sTableColsMapping + "<txtPrintMode>-1</txtPrintMode><txtSubPO>0</txtSubPO><txtOrderNumber>" + lProductionOrderID + "</txtOrderNumber><txtOrderPosID>" + lProductionOrderPosID + "</txtOrderPosID></DlgParams>";
 
@@ -270,7 +270,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                                 oComponent = (DynamicObject)colComponents[i];
                                 if (oComponent.get_lProp("ReferenceProductionOrderID", 0) != 0)
                                 {
-                                    sTableColsMapping = "<txtOrderNumberFromExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + oComponent.get_lProp("ReferenceProductionOrderID", 0), "", PublicEnums.wfEnumDataSources.wfDBQueryDataSource) + "</txtOrderNumberFromExt><txtOrderNumberToExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + oComponent.get_lProp("ReferenceProductionOrderID", 0), "", PublicEnums.wfEnumDataSources.wfDBQueryDataSource) + "</txtOrderNumberToExt>";
+                                    sTableColsMapping = "<txtOrderNumberFromExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + oComponent.get_lProp("ReferenceProductionOrderID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData) + "</txtOrderNumberFromExt><txtOrderNumberToExt>" + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdProductionOrders", "ProductionOrderID=" + oComponent.get_lProp("ReferenceProductionOrderID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData) + "</txtOrderNumberToExt>";
                                     oReportTemp = new Print();
                                     oReportTemp.gbNew(oClientInfo, oPrintPosDesign.oMember.get_lProp("ReportID", 0), 0, DataFunctions.wfDesignModeEnum.wfDesignMode);
                                     oReportTemp.sReportParamsXML = "<DlgParams><txtOrderPrintQuantity>" + cPrintQuantity + "</txtOrderPrintQuantity>" + sTableColsMapping + "<txtPrintMode>-1</txtPrintMode><txtSubPO>0</txtSubPO><txtOrderNumber>" + oComponent.get_lProp("ReferenceProductionOrderID", 0) + "</txtOrderNumber><txtOrderPosID>" + lProductionOrderPosID + "</txtOrderPosID></DlgParams>";
@@ -348,14 +348,14 @@ namespace dorrador.FrontendApp.ASPManufacturing
                     return false;
                 }
 
-                rsProductionOrder = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPrintDesigns", "ProductionOrderPrintID=" + lProductionOrderPrintID, "", "", PublicEnums.wfEnumDataSources.wfDBQueryDataSource);
+                rsProductionOrder = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPrintDesigns", "ProductionOrderPrintID=" + lProductionOrderPrintID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (rsProductionOrder.EOF)
                     return false;
 
                 if (!(DynamicObjectTools.gbInit(oMember, rsProductionOrder)))
                     return false;
 
-                rsProductionOrder = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPrintPosDesigns", "ProductionOrderPrintID=" + lProductionOrderPrintID, "", "OrderIndex", PublicEnums.wfEnumDataSources.wfDBQueryDataSource);
+                rsProductionOrder = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPrintPosDesigns", "ProductionOrderPrintID=" + lProductionOrderPrintID, "", "OrderIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!(rsProductionOrder.EOF))
                 {
                     oPrintPosDesign = new ProductionOrderPrintPosDesign();

@@ -88,7 +88,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
         /// </summary>
         public bool gbLoad(ClientInfo oClientInfo, int lProductionOrderPrintPosID)
         {
-            Recordset rsProdOrderPrintPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPrintPosDesigns", "ProductionOrderPrintPosID=" + lProductionOrderPrintPosID, "", "", PublicEnums.wfEnumDataSources.wfDBQueryDataSource);
+            Recordset rsProdOrderPrintPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPrintPosDesigns", "ProductionOrderPrintPosID=" + lProductionOrderPrintPosID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!(rsProdOrderPrintPos.EOF))
             {
                 if (!(DynamicObjectTools.gbInit(oMember, rsProdOrderPrintPos)))

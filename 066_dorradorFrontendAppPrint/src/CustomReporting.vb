@@ -306,10 +306,10 @@ Public Class CustomReporting
                     'Vormalige Anzeigen  Anpassen,da in tdCustomReport das Feld ReportingPage den Namen der Reportingklasse
                     'aus dem Assemblyfeld hat
 
-                    sReportComponent = gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", "ReportingName=" & gs2Sql(sReportingPage), , wfEnumDataSources.DataSource_Main) & SysOptions.sVersion _
-                                        & "." & gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName=" & gs2Sql(sReportingPage), , wfEnumDataSources.DataSource_Main)
-                    sReportClass = gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", "ReportingName=" & gs2Sql(sReportingPage), , wfEnumDataSources.DataSource_Main) & SysOptions.sVersion _
-                                        & "." & gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName=" & gs2Sql(sReportingPage), , wfEnumDataSources.DataSource_Main)
+                    sReportComponent = gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", "ReportingName=" & gs2Sql(sReportingPage), , wfEnumDataSources.wfDataSourceData) & SysOptions.sVersion _
+                                        & "." & gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName=" & gs2Sql(sReportingPage), , wfEnumDataSources.wfDataSourceData)
+                    sReportClass = gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", "ReportingName=" & gs2Sql(sReportingPage), , wfEnumDataSources.wfDataSourceData) & SysOptions.sVersion _
+                                        & "." & gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName=" & gs2Sql(sReportingPage), , wfEnumDataSources.wfDataSourceData)
                     If sReportComponent = "" Then
                         sReportComponent = "wfRptStandard"
                         sReportClass = "dorrador.BusinessTasks.Reporting.Standard.StdReport"

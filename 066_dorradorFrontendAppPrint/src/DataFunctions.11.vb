@@ -88,10 +88,10 @@ Partial Public Class DataFunctions
         sPageUnit = "cm" 'PageSize;Width;Height;
         ' PageSize is a semicolon list where item 1 is the width and item 2 the height. A
         ' value with fewer than three items throws here.
-        sPageStyle = Sys.Tools.StringFunctions.Split(Sys.Data.DataMethods.gsGetDBValue(moClientInfo, "PageSize", "tdPrintForms", "FormID=" & Sys.Tools.DataTypeFunctions.glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfCurrentData), ";")(1)
+        sPageStyle = Sys.Tools.StringFunctions.Split(Sys.Data.DataMethods.gsGetDBValue(moClientInfo, "PageSize", "tdPrintForms", "FormID=" & Sys.Tools.DataTypeFunctions.glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData), ";")(1)
         ' Commas become dots because CSS lengths only accept a dot as the decimal separator.
         sPageSizeW = StringFunctions.Replace(sPageStyle, ",", ".", True) & sPageUnit
-        sPageSizeH = StringFunctions.Replace(Sys.Tools.StringFunctions.Split(Sys.Data.DataMethods.gsGetDBValue(moClientInfo, "PageSize", "tdPrintForms", "FormID=" & Sys.Tools.DataTypeFunctions.glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfCurrentData), ";")(2), ",", ".", True) & sPageUnit
+        sPageSizeH = StringFunctions.Replace(Sys.Tools.StringFunctions.Split(Sys.Data.DataMethods.gsGetDBValue(moClientInfo, "PageSize", "tdPrintForms", "FormID=" & Sys.Tools.DataTypeFunctions.glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData), ";")(2), ",", ".", True) & sPageUnit
 
         'Schreiben der Tabellenwerte in eine Variable
         'Es wird nur 1x festgelegt
@@ -99,7 +99,7 @@ Partial Public Class DataFunctions
 
         ' Margins holds left;right;top;bottom;unit. The unit in item 4 is appended to each of
         ' the four values, so at least five items are required.
-        sMargin = Sys.Data.DataMethods.gsGetDBValueCache(moClientInfo, "Margins", "tdPrintForms", "FormID=" & Sys.Tools.DataTypeFunctions.glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfCurrentData)
+        sMargin = Sys.Data.DataMethods.gsGetDBValueCache(moClientInfo, "Margins", "tdPrintForms", "FormID=" & Sys.Tools.DataTypeFunctions.glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         sPageStyleMrg = Sys.Tools.StringFunctions.Split(sMargin, ";")(4)
         sMarginLeft = StringFunctions.Replace(Sys.Tools.StringFunctions.Split(sMargin, ";")(0) & sPageStyleMrg, ",", ".", True)
         sMarginRight = StringFunctions.Replace(Sys.Tools.StringFunctions.Split(sMargin, ";")(1) & sPageStyleMrg, ",", ".", True)

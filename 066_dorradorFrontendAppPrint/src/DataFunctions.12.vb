@@ -73,7 +73,7 @@ Partial Public Class DataFunctions
             sSQLAction = "ActionText"
             ' The same where clause is used to read both the field's ActionText and its Params.
             sSQLWhere = "MemberID=" & DataTypeFunctions.gsCStr(nMemberId) & " AND Row=" & DataTypeFunctions.gsCStr(nRow) & " AND Col=" & DataTypeFunctions.gsCStr(nCol)
-            sActionText = DataMethods.gsGetDBValueCache(oClientInfo, sSQLAction, "tdPrintFormsMemberContent", sSQLWhere, "", wfEnumDataSources.DBTIOLD)
+            sActionText = DataMethods.gsGetDBValueCache(oClientInfo, sSQLAction, "tdPrintFormsMemberContent", sSQLWhere, "", wfEnumDataSources.wfDataSourceData)
 
             Dim args As New DynamicObject
             With args
@@ -110,7 +110,7 @@ Partial Public Class DataFunctions
             mdCalculatedMaxOffsetHeight = 0
             nSpanCount = 1
 
-            sAktParams = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintFormsMemberContent", sSQLWhere, "", wfEnumDataSources.DBTIOLD)
+            sAktParams = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintFormsMemberContent", sSQLWhere, "", wfEnumDataSources.wfDataSourceData)
             sAktWidth = ToolFunctions.gsGetTagValue(sAktParams, "ColWidth")
             sAktHeight = ToolFunctions.gsGetTagValue(sAktParams, "RowHeight")
 
@@ -352,7 +352,7 @@ Partial Public Class DataFunctions
                                     ' This overwrites the where clause built above. The field's
                                     ' own ActionText and Params were already read with it.
                                     sSQLWhere = "MemberID=" & DataTypeFunctions.gsCStr(nMemberId) & " AND Row=" & DataTypeFunctions.gsCStr(nRow + 1)
-                                    sNextRowParams = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintFormsMemberContent", sSQLWhere, "", wfEnumDataSources.DBTIOLD)
+                                    sNextRowParams = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintFormsMemberContent", sSQLWhere, "", wfEnumDataSources.wfDataSourceData)
                                     Dim sNextRowheight As String = ""
                                     'values in db can be 2,05 but regionalsettings for comma in vb are 2.05
                                     sNextRowheight = Replace(ToolFunctions.gsGetTagValue(sNextRowParams, "RowHeight"), ",", ".", vbTextCompare)
@@ -360,7 +360,7 @@ Partial Public Class DataFunctions
                                     If nRowspanCount > 2 Then
                                         For i = 2 To nRowspanCount - 1
                                             sSQLWhere = "MemberID=" & DataTypeFunctions.gsCStr(nMemberId) & " AND Row=" & DataTypeFunctions.gsCStr(nRow + i)
-                                            sNextRowParams = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintFormsMemberContent", sSQLWhere, "", wfEnumDataSources.DBTIOLD)
+                                            sNextRowParams = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintFormsMemberContent", sSQLWhere, "", wfEnumDataSources.wfDataSourceData)
                                             sNextRowheight = Replace(ToolFunctions.gsGetTagValue(sNextRowParams, "RowHeight"), ",", ".", vbTextCompare)
                                             sRowHeightCached = sRowHeightCached & "+" & sNextRowheight
                                         Next

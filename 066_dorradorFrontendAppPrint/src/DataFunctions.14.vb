@@ -1569,15 +1569,15 @@ Partial Public Class DataFunctions
 
 
             Case "USEREMAIL" '=========================================================================================================================
-              sUserName = DataMethods.gsGetDBValue(moClientInfo, "UserEmail", "tsUsers", "UserInitials=" & DataTools.gsStr2Sql(oDynOrderMember.sProp("UserName")), , wfEnumDataSources.wfSystem)
+              sUserName = DataMethods.gsGetDBValue(moClientInfo, "UserEmail", "tsUsers", "UserInitials=" & DataTools.gsStr2Sql(oDynOrderMember.sProp("UserName")), , wfEnumDataSources.wfDataSourceData)
               sDataCodeText = sUserName
 
             Case "USERTELEPHONE" '=========================================================================================================================
-              sUserName = DataMethods.gsGetDBValue(moClientInfo, "UserTelePhone", "tsUsers", "UserInitials=" & DataTools.gsStr2Sql(oDynOrderMember.sProp("UserName")), , wfEnumDataSources.wfSystem)
+              sUserName = DataMethods.gsGetDBValue(moClientInfo, "UserTelePhone", "tsUsers", "UserInitials=" & DataTools.gsStr2Sql(oDynOrderMember.sProp("UserName")), , wfEnumDataSources.wfDataSourceData)
               sDataCodeText = sUserName
 
             Case "USERFAX" '=========================================================================================================================
-              sUserName = DataMethods.gsGetDBValue(moClientInfo, "UserFax", "tsUsers", "UserInitials=" & DataTools.gsStr2Sql(oDynOrderMember.sProp("UserName")), , wfEnumDataSources.wfSystem)
+              sUserName = DataMethods.gsGetDBValue(moClientInfo, "UserFax", "tsUsers", "UserInitials=" & DataTools.gsStr2Sql(oDynOrderMember.sProp("UserName")), , wfEnumDataSources.wfDataSourceData)
               sDataCodeText = sUserName
 
             Case "ORDERTYPEDESC" '=========================================================================================================================
@@ -2280,15 +2280,15 @@ Partial Public Class DataFunctions
                         sUserName = User.gsGetUserDesc(moClientInfo, sUserInitials)
                         sDataCodeText = sUserName
                       Case "USEREMAIL" '=========================================================================================================================
-                        sUserName = DataMethods.gsGetDBValue(moClientInfo, "UserEmail", "tsUsers", "UserInitials=" & gs2Sql(sUserInitials), , wfEnumDataSources.wfSystem)
+                        sUserName = DataMethods.gsGetDBValue(moClientInfo, "UserEmail", "tsUsers", "UserInitials=" & gs2Sql(sUserInitials), , wfEnumDataSources.wfDataSourceData)
                         sDataCodeText = sUserName
 
                       Case "USERTELEPHONE" '=========================================================================================================================
-                        sUserName = DataMethods.gsGetDBValue(moClientInfo, "UserTelePhone", "tsUsers", "UserInitials=" & gs2Sql(sUserInitials), , wfEnumDataSources.wfSystem)
+                        sUserName = DataMethods.gsGetDBValue(moClientInfo, "UserTelePhone", "tsUsers", "UserInitials=" & gs2Sql(sUserInitials), , wfEnumDataSources.wfDataSourceData)
                         sDataCodeText = sUserName
 
                       Case "USERFAX" '=========================================================================================================================
-                        sUserName = DataMethods.gsGetDBValue(moClientInfo, "UserFax", "tsUsers", "UserInitials=" & gs2Sql(sUserInitials), , wfEnumDataSources.wfSystem)
+                        sUserName = DataMethods.gsGetDBValue(moClientInfo, "UserFax", "tsUsers", "UserInitials=" & gs2Sql(sUserInitials), , wfEnumDataSources.wfDataSourceData)
                         sDataCodeText = sUserName
 
                     End Select

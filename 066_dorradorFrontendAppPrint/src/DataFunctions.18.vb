@@ -96,7 +96,7 @@ Partial Public Class DataFunctions
             ' The offset height is reset for each row before any of its cells is calculated.
             mdCalculatedMaxOffsetHeight = 0
 
-            lMemberTypeId = DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & DataTypeFunctions.gsCStr(nMemberId), "", wfEnumDataSources.DB_CACHED_SERVER_DIRECT))
+            lMemberTypeId = DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & DataTypeFunctions.gsCStr(nMemberId), "", wfEnumDataSources.wfDataSourceData))
 
             Do Until oRs.EOF
                 ' ActionIDs of 100 and above are position fields or block codes. Lower IDs are
@@ -144,7 +144,7 @@ Partial Public Class DataFunctions
                                             sColumnPosString = Replace(sColumnPosString, Mid(oRs.Fields("ActionText").sValue, lTemp - 1, lScriptEnd - lTemp + 2), "", True)
                                         Else
                                             'This produces the code of the BlockNo
-                                            sParams = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintFormsMemberContent", sSqlWhere, "", wfEnumDataSources.DB_CACHED_SERVER_DIRECT)
+                                            sParams = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintFormsMemberContent", sSqlWhere, "", wfEnumDataSources.wfDataSourceData)
                                             Dim sColWidth As String = ToolFunctions.gsGetTagValue(sParams, "ColWidth")
                                             sHeight = ToolFunctions.gsGetTagValue(sParams, "RowHeight")
                                             Dim sDimensions As String = " Style='HEIGHT:" & sHeight & "cm;WIDTH:" & sColWidth & "%;' "
@@ -402,7 +402,7 @@ Partial Public Class DataFunctions
     ''' </summary>
     Private Function mbCheckGeneralHeightClipping(oClientInfo As ClientInfo, lFormID As Integer) As Boolean
         Dim sParams As String
-        sParams = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.DB_CACHED_SERVER_DIRECT)
+        sParams = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.wfDataSourceData)
         If glDataSourceMode = wfDesignModeEnum.Order Then
 
             mbCheckGeneralHeightClipping =

@@ -18,24 +18,24 @@ Partial Public Class DataFunctions
 		'sCountry kann als Parameter nicht mehr ID lauten, sonst funktioniert die Eneuerung der Zolltarif am 30.05.06 nicht mehr.
 		Dim sDRN As String = ""
 		If lVariantID > 0 Then
-			sDRN = gsGetDBValue(moClientInfo, "DutyRateNumber", "tdDutyRateNumbers", "CountryID=" & gs2Sql(sCountry) & " AND VariantID = " & lVariantID, , PublicEnums.wfEnumDataSources.lDSDisableCache)
+			sDRN = gsGetDBValue(moClientInfo, "DutyRateNumber", "tdDutyRateNumbers", "CountryID=" & gs2Sql(sCountry) & " AND VariantID = " & lVariantID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 			If Not String.IsNullOrEmpty(sDRN) Then Return sDRN
 			' The group lookup runs only when a group name is given, so callers without a group
 			' fall straight through to the next step.
 			If Not String.IsNullOrEmpty(sCountryGroup) Then
-				sDRN = gsGetDBValue(moClientInfo, "DutyRateNumber", "tdDutyRateNumbers", "CountryGroupName=" & gs2Sql(sCountryGroup) & " AND VariantID = " & lVariantID, , PublicEnums.wfEnumDataSources.lDSDisableCache)
+				sDRN = gsGetDBValue(moClientInfo, "DutyRateNumber", "tdDutyRateNumbers", "CountryGroupName=" & gs2Sql(sCountryGroup) & " AND VariantID = " & lVariantID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 				If Not String.IsNullOrEmpty(sDRN) Then Return sDRN
 			End If
-			sDRN = gsGetDBValue(moClientInfo, "DutyRateNumber", "tdProductVariants", "VariantID=" & lVariantID, , PublicEnums.wfEnumDataSources.lDSDisableCache)
+			sDRN = gsGetDBValue(moClientInfo, "DutyRateNumber", "tdProductVariants", "VariantID=" & lVariantID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 			If Not String.IsNullOrEmpty(sDRN) Then Return sDRN
 		End If
-		sDRN = gsGetDBValue(moClientInfo, "DutyRateNumber", "tdDutyRateNumbers", "CountryID=" & gs2Sql(sCountry) & " AND VariantID = 0 AND ProductID=" & lProductID, , PublicEnums.wfEnumDataSources.lDSDisableCache)
+		sDRN = gsGetDBValue(moClientInfo, "DutyRateNumber", "tdDutyRateNumbers", "CountryID=" & gs2Sql(sCountry) & " AND VariantID = 0 AND ProductID=" & lProductID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 		If Not String.IsNullOrEmpty(sDRN) Then Return sDRN
 		If Not String.IsNullOrEmpty(sCountryGroup) Then
-			sDRN = gsGetDBValue(moClientInfo, "DutyRateNumber", "tdDutyRateNumbers", "CountryGroupName=" & gs2Sql(sCountryGroup) & " AND VariantID = 0 AND ProductID=" & lProductID, , PublicEnums.wfEnumDataSources.lDSDisableCache)
+			sDRN = gsGetDBValue(moClientInfo, "DutyRateNumber", "tdDutyRateNumbers", "CountryGroupName=" & gs2Sql(sCountryGroup) & " AND VariantID = 0 AND ProductID=" & lProductID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 			If Not String.IsNullOrEmpty(sDRN) Then Return sDRN
 		End If
-		sDRN = gsGetDBValue(moClientInfo, "DutyRateNumber", "tdProducts", "ProductID=" & lProductID, , PublicEnums.wfEnumDataSources.lDSDisableCache)
+		sDRN = gsGetDBValue(moClientInfo, "DutyRateNumber", "tdProducts", "ProductID=" & lProductID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 		If Not String.IsNullOrEmpty(sDRN) Then Return sDRN
 		Return ""
 	End Function

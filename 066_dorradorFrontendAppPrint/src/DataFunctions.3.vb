@@ -416,7 +416,7 @@ Partial Public Class DataFunctions
             If sMemberID = "" Then sMemberID = Me.msCurrMemberID
 
             sWhere = "MemberID=" & glCInt(sMemberID) & " AND Row=" & nRow & " AND Col=" & nCol
-            sAktParams = gsGetDBValueCache(Me.moClientInfo, "Params", "tdPrintFormsMemberContent", sWhere, "", wfEnumDataSources.wfDBExact)
+            sAktParams = gsGetDBValueCache(Me.moClientInfo, "Params", "tdPrintFormsMemberContent", sWhere, "", wfEnumDataSources.wfDataSourceData)
 
             sColWidth = gsGetTagValue(sAktParams, "ColWidth")
 
@@ -458,7 +458,7 @@ Partial Public Class DataFunctions
         Dim sSeitenRand_rechts As String
 
         sWhere = "FormID=" & glCInt(Me.msFormID)
-        sMargins = gsGetDBValueCache(Me.moClientInfo, "Margins", "tdPrintForms", sWhere, "", wfEnumDataSources.wfDBExact)
+        sMargins = gsGetDBValueCache(Me.moClientInfo, "Margins", "tdPrintForms", sWhere, "", wfEnumDataSources.wfDataSourceData)
 
         ' Margins is a ";"-separated list with left at index 0 and right at index 1. At least
         ' five entries must be present because index 4 is read. For example, form width 210
@@ -486,7 +486,7 @@ Partial Public Class DataFunctions
         ' caller passing row 0 reads row -1, finds no cells and gets 100.
         If nRow > 2 Then nRow = 2
 
-        If glCInt(gsGetDBValueCache(moClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & nMemberId, "", wfEnumDataSources.wfDBExact)) = wfPrintFormMemberTypes.wfMemberHeader Then
+        If glCInt(gsGetDBValueCache(moClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & nMemberId, "", wfEnumDataSources.wfDataSourceData)) = wfPrintFormMemberTypes.wfMemberHeader Then
             nRow = 2
         End If
 

@@ -347,7 +347,7 @@ Partial Public Class DataFunctions
 			'####################################################################
 			' Fontgroessen Festlegen, Abhängigkeiten in der Style Angabe ok
 			
-			sParams = DataMethods.gsGetDBValueCache(oClientInfo,  "Params", "tdPrintForms", "FormID=" & glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.cdatasourceCustomData)
+			sParams = DataMethods.gsGetDBValueCache(oClientInfo,  "Params", "tdPrintForms", "FormID=" & glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 			
 			If sParams = "" Then
 				' This fallback only serves the FontFamily read below. Params are read again for
@@ -360,7 +360,7 @@ Partial Public Class DataFunctions
 			If msFormFontFamily <> "" Then
 				msFormFontFamilyName = msFormFontFamily
 				Try 
-					Dim rs As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPrintFormFonts", "fontname " & gsStr2SqlClause(msFormFontFamily), "", "", Sys.Data.PublicEnums.wfEnumDataSources.cdatasourceCustomData)
+					Dim rs As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPrintFormFonts", "fontname " & gsStr2SqlClause(msFormFontFamily), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 					If Not rs.EOF Then
 						' A font row overrides the defaults. Lookup errors are swallowed and the
 						' defaults stay.
@@ -415,7 +415,7 @@ Partial Public Class DataFunctions
 			'####################################################################
 			' Papiergroesse festlegen
 			
-			msFormPageSizeParam = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PageSize", "tdPrintForms", "FormID=" & glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.cdatasourceCustomData)
+			msFormPageSizeParam = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PageSize", "tdPrintForms", "FormID=" & glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 			
 			' PageSize is ";" separated, with width at index 1 and height at index 2. Commas
 			' become dots because Val reads only "." as decimal. Fewer fields throw into the catch
@@ -424,7 +424,7 @@ Partial Public Class DataFunctions
 			
 			Dim sMargins As String
 			
-			sMargins = Sys.Data.DataMethods.gsGetDBValueCache(moClientInfo, "Margins", "tdPrintForms", "FormID=" & glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.cdatasourceCustomData)
+			sMargins = Sys.Data.DataMethods.gsGetDBValueCache(moClientInfo, "Margins", "tdPrintForms", "FormID=" & glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 			
 			sPageSize = Split(sMargins, ";")(4)
 			nTopMarginPrint = Val(Replace(Split(sMargins, ";")(2), ",", ".", True))
@@ -440,7 +440,7 @@ Partial Public Class DataFunctions
 			
 			'####################################################################
 			' Autopagebreak
-			sParams = Sys.Data.DataMethods.gsGetDBValueCache(oClientInfo,  "Params", "tdPrintForms", "FormID=" & glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.cdatasourceCustomData)
+			sParams = Sys.Data.DataMethods.gsGetDBValueCache(oClientInfo,  "Params", "tdPrintForms", "FormID=" & glCInt(sFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 			
 			If gsGetTagValue(sParams, "AutoPB") = "-1" Then
 				mbUseAutoPB = True

@@ -206,7 +206,7 @@ Partial Public Class DataFunctions
                     Return False
                 End If
                 Dim sValueString As String
-                sValueString = gsGetDBValueCache(moClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.dsClient)
+                sValueString = gsGetDBValueCache(moClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.wfDataSourceData)
                 Return ToolFunctions.gsGetTagValue(sValueString, "PBDivHeight0") = "-1"
             Catch ex As Exception
                 Return False
@@ -224,7 +224,7 @@ Partial Public Class DataFunctions
                     Return ""
                 End If
                 Dim sValueString As String
-                sValueString = gsGetDBValueCache(moClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.dsClient)
+                sValueString = gsGetDBValueCache(moClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.wfDataSourceData)
                 Return ToolFunctions.gsGetTagValue(sValueString, "PBDivHeight0PdfAdd")
             Catch ex As Exception
                 Return ""
@@ -239,7 +239,7 @@ Partial Public Class DataFunctions
                     Return False
                 End If
                 Dim sValueString As String
-                sValueString = gsGetDBValueCache(moClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.dsClient)
+                sValueString = gsGetDBValueCache(moClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.wfDataSourceData)
                 Return ToolFunctions.gsGetTagValue(sValueString, "HideTr100") = "-1"
             Catch ex As Exception
                 Return False
@@ -254,7 +254,7 @@ Partial Public Class DataFunctions
                     Return False
                 End If
                 Dim sValueString As String
-                sValueString = gsGetDBValueCache(moClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.dsClient)
+                sValueString = gsGetDBValueCache(moClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.wfDataSourceData)
                 Return ToolFunctions.gsGetTagValue(sValueString, "HideBottomMargin0") = "-1"
             Catch ex As Exception
                 Return False
@@ -269,7 +269,7 @@ Partial Public Class DataFunctions
                     Return False
                 End If
                 Dim sValueString As String
-                sValueString = gsGetDBValueCache(moClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.dsClient)
+                sValueString = gsGetDBValueCache(moClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.wfDataSourceData)
                 Return ToolFunctions.gsGetTagValue(sValueString, "WebbrowserDisplayNone") = "-1"
             Catch ex As Exception
                 Return False
@@ -307,7 +307,7 @@ Partial Public Class DataFunctions
         Dim sParams As String
 
         If sDisplayParams = "" Then
-            sParams = gsGetDBValue(oClientInfo, "PageDisplayParams", "tdPrintFormsSettings", " FormID= " & glCInt(sFormID) & " AND MemberID=" & glCInt(nMemberId), "", wfEnumDataSources.dsClient)
+            sParams = gsGetDBValue(oClientInfo, "PageDisplayParams", "tdPrintFormsSettings", " FormID= " & glCInt(sFormID) & " AND MemberID=" & glCInt(nMemberId), "", wfEnumDataSources.wfDataSourceData)
         Else
             sParams = sDisplayParams
         End If
@@ -377,7 +377,7 @@ Partial Public Class DataFunctions
             If glDataSourceMode <> wfDesignModeEnum.Reminder _
                         And (sFormID = "" Or sFormID = "0") Then
                 sFormID = gsCStr(glGetDBValue(oClientInfo, "FormID", "tdCustomReports", _
-                            "ReportID=" & gsCStr(glReportID), 1, wfEnumDataSources.dsClient))
+                            "ReportID=" & gsCStr(glReportID), 1, wfEnumDataSources.wfDataSourceData))
             End If
 
 
@@ -385,7 +385,7 @@ Partial Public Class DataFunctions
             If mbInitState = False Then
                 mbInitGlobals(oClientInfo, nMemberId, sFormID, sPreview)
             End If
-            lMemberTypeID = glCInt(gsGetDBValueCache(oClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & gsCStr(nMemberId), "", wfEnumDataSources.dsClient))
+            lMemberTypeID = glCInt(gsGetDBValueCache(oClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & gsCStr(nMemberId), "", wfEnumDataSources.wfDataSourceData))
             mnMemberTypeID = lMemberTypeID
             msCurrMemberID = gsCStr(nMemberId)
 

@@ -29,7 +29,7 @@ Public Class EntityMethodEvent
 			Case Else
 				sWhere = "1=2"
 		End Select
-		Dim oRS As FastRecordset = DataMethods.gfrsGetFastRecordsetCache(oClientInfo, "r.ReportID, r.ReportDesc", "tdSmartReports r INNER JOIN tdSmartReportAppCalls c on c.ReportID=r.reportID and c.EntityName=" & gs2Sql(sEntityName), sWhere, "", "", PublicEnums.wfEnumDataSources.lDSDisableCache)
+		Dim oRS As FastRecordset = DataMethods.gfrsGetFastRecordsetCache(oClientInfo, "r.ReportID, r.ReportDesc", "tdSmartReports r INNER JOIN tdSmartReportAppCalls c on c.ReportID=r.reportID and c.EntityName=" & gs2Sql(sEntityName), sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 		Do While Not oRS.EOF
 			' A separator is added only to a non-empty list that lacks one, so the list never
 			' starts with ';'.

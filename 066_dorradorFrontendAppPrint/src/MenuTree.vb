@@ -48,7 +48,7 @@ Public Class MenuTree
 				Loop
 				' The root node appears when at least one permitted custom report remains or any
 				' smart report is flagged ShowInMenu.
-				If oRS.RecordCount > 0 OrElse DataMethods.gbDBExists(oClientInfo, "*", "tdSmartReports", "ShowInMenu=-1", PublicEnums.wfEnumDataSources.lDSDisableCache) Then
+				If oRS.RecordCount > 0 OrElse DataMethods.gbDBExists(oClientInfo, "*", "tdSmartReports", "ShowInMenu=-1", PublicEnums.wfEnumDataSources.wfDataSourceData) Then
 					oNode = New FrontendSystem.AspTools.AspTreeViewNode("MIS_CustomReports", Dictionary.gsTranslate(oClientInfo, "Eigene Berichte"), True, False)
 					aryNodes.Add(oNode)
 				End If

@@ -42,7 +42,7 @@ Public Class Print
 		' For Int32, Nothing is 0. Only Report and DataView look up the FormID from
 		' tdCustomReports, so Order and Reminder keep 0 when none is passed.
 		If (lPrintType = wfDesignModeEnum.Report Or lPrintType = wfDesignModeEnum.DataView) And lFormID = Nothing Then
-			lFormID = DataMethods.glGetDBValue(oClientInfo, "FormID", "tdCustomReports", "ReportID=" & lID, 0, PublicEnums.wfEnumDataSources.lDSDisableCache)
+			lFormID = DataMethods.glGetDBValue(oClientInfo, "FormID", "tdCustomReports", "ReportID=" & lID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 		End If
 		oMember.set_Prop("FormID", (lFormID))
 		gbNew = True

@@ -340,8 +340,8 @@ Partial Public Class ToolFunctions
 
         sWhere = "EntityID=6000 AND ItemID=" & lDocID & " AND UserType=-1 AND UserName=" & DataTools.gsStr2Sql(sUserGroupAll)
 
-        If Not DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sWhere, PublicEnums.wfEnumDataSources.wfSecDB) Then
-          DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfSecDB)
+        If Not DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceData) Then
+          DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
       End If
 
@@ -357,8 +357,8 @@ Partial Public Class ToolFunctions
         sSQL = StringFunctions.Replace(sSQL, "$5$", "3", True)
         sWhere = "EntityID=6000 AND ItemID=" & lDocID & " AND UserType=-1 AND UserName=" & DataTools.gsStr2Sql(sUserGroupRead)
 
-        If Not DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sWhere, PublicEnums.wfEnumDataSources.wfSecDB) Then
-          DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfSecDB)
+        If Not DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceData) Then
+          DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
       End If
 
@@ -375,8 +375,8 @@ Partial Public Class ToolFunctions
 
         sWhere = "EntityID=6000 AND ItemID=" & lDocID & " AND UserType=0 AND UserName=" & DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser)
 
-        If Not DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sWhere, PublicEnums.wfEnumDataSources.wfSecDB) Then
-          DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfSecDB)
+        If Not DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceData) Then
+          DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
       Catch ex As Exception
 

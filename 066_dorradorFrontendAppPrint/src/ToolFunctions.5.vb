@@ -278,10 +278,10 @@ Partial Public Class ToolFunctions
 
                     ' Value 1 takes the fields from a report business task and value 2 from a
                     ' user data view. Value 0 leaves the result Nothing.
-                    Select Case glGetDBValue(oClientInfo, "DataSourceType", "tdCustomReports", "ReportID=" & glCInt(sReportID), 0, PublicEnums.wfEnumDataSources.wfDataSourceMain)
+                    Select Case glGetDBValue(oClientInfo, "DataSourceType", "tdCustomReports", "ReportID=" & glCInt(sReportID), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
                         Case 0
                         Case 1
-                            sModulName = gsGetDBValue(oClientInfo, "ReportingPage", "tdCustomReports", "ReportID=" & glCInt(sReportID), "", PublicEnums.wfEnumDataSources.wfDataSourceMain)
+                            sModulName = gsGetDBValue(oClientInfo, "ReportingPage", "tdCustomReports", "ReportID=" & glCInt(sReportID), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                             sBusinessTaskName = gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", "ReportingName=" & gs2Sql(sModulName), "", PublicEnums.wfEnumDataSources.wfDataSourceSystem)
 
@@ -481,7 +481,7 @@ Partial Public Class ToolFunctions
                             oRpt = Nothing
 
                         Case 2
-                            lDV = glGetDBValue(oClientInfo, "UserDataViewID", "tdCustomReports", "ReportID=" & glCInt(sReportID), 0, PublicEnums.wfEnumDataSources.wfDataSourceMain)
+                            lDV = glGetDBValue(oClientInfo, "UserDataViewID", "tdCustomReports", "ReportID=" & glCInt(sReportID), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
                             oDVTemp.bInit(oClientInfo, lDV)
 
                             colFieldProperties = DataViewTools.gcolGetUserDataViewFieldsAll(oClientInfo, lDV, "*")

@@ -48,7 +48,7 @@ Partial Public Class ToolFunctions
                 sSQL = StringFunctions.Replace(sSQL, "$7$", DataTools.gsStr2Sql(oRecordset.Item("Align").sValue), True)
                 sSQL = StringFunctions.Replace(sSQL, "$8$", DataTools.gsStr2Sql(oRecordset.Item("Params").sValue), True)
                 sSQL = StringFunctions.Replace(sSQL, "$9$", DataTools.gsStr2Sql(oRecordset.Item("CustomFieldParams").sValue), True)
-                If DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfCurrent) > 0 Then
+                If DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData) > 0 Then
                     gbCopySectionRow = True
                 Else
                     gbCopySectionRow = False
@@ -104,7 +104,7 @@ Partial Public Class ToolFunctions
             sCond = " Row=" & DataTypeFunctions.glCInt(sCurrRow) & " AND " & _
                     "Col=" & DataTypeFunctions.glCInt(sCurrCol) & " AND " & _
                     "MemberID=" & DataTypeFunctions.glCInt(sMemberID)
-            sParams = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdPrintFormsMemberContent", sCond, "", PublicEnums.wfEnumDataSources.wfCurrent)
+            sParams = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdPrintFormsMemberContent", sCond, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             sParams = BasicFunctions.IIf(sDesignType = "0" Or sDesignType = "1", sParams, csDefParamsElse)
             sParams = csDefParamsElse
 
@@ -122,7 +122,7 @@ Partial Public Class ToolFunctions
                 ' Every inserted cell gets csDefParamsElse, whatever sDesignType is.
                 sSQL = StringFunctions.Replace(sSQL, "$7$", sParams, True)
 
-                If DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfCurrent) > 0 Then
+                If DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData) > 0 Then
                     gbInsertSectionRow = True
                 Else
                     gbInsertSectionRow = True
@@ -221,7 +221,7 @@ Partial Public Class ToolFunctions
                     "MemberID=" & DataTypeFunctions.glCInt(sMemberID)
             ' This read comes after the shift, which leaves column sCurrCol in place. Its Params
             ' are the template for the new cells.
-            sParams = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdPrintFormsMemberContent", sCond, "", PublicEnums.wfEnumDataSources.wfCurrent)
+            sParams = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdPrintFormsMemberContent", sCond, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             For iRow = 1 To iMaxRows
                 sSQL = "INSERT tdPrintFormsMemberContent (MemberID,Row,Col,Content,ActionID,Align,Params) " & _
@@ -241,11 +241,11 @@ Partial Public Class ToolFunctions
                     "Col=" & 1 & " AND " & _
                     "MemberID=" & DataTypeFunctions.glCInt(sMemberID)
                 sHeight = gsGetTagValue(DataMethods.gsGetDBValue(oClientInfo, "Params", "tdPrintFormsMemberContent", _
-                                                    sCond, csDefParamsElse, PublicEnums.wfEnumDataSources.wfCurrent), "RowHeight")
+                                                    sCond, csDefParamsElse, PublicEnums.wfEnumDataSources.wfDataSourceData), "RowHeight")
                 ' With bCopy, the new cell keeps the other tags of the current cell's Params but
                 ' takes its own row's RowHeight. Without bCopy, Params is empty.
                 sSQL = StringFunctions.Replace(sSQL, "$7$", DataTools.gsStr2Sql(BasicFunctions.IIf(bCopy, gsSetTagValue(sParams, "RowHeight", sHeight), "")), True)
-                If DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfCurrent) > 0 Then
+                If DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData) > 0 Then
                     gbInsertSectionCol = True
                 Else
                     gbInsertSectionCol = False
@@ -258,16 +258,16 @@ Partial Public Class ToolFunctions
             ' and the cell moves to 3.
             For iRow = 1 To iMaxRows
                 sCond = " Row=" & DataTypeFunctions.gsCStr(iRow) & " AND MemberID=" & DataTypeFunctions.glCInt(sMemberID)
-                iCount = DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsMemberContent", sCond, "*", PublicEnums.wfEnumDataSources.wfCurrent)
+                iCount = DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsMemberContent", sCond, "*", PublicEnums.wfEnumDataSources.wfDataSourceData)
                 ' iCount is the number of cells in the row, so after compaction the row holds
                 ' columns 1 to iCount with no holes.
                 For iCol = 1 To iCount
                     sCond = " Row=" & DataTypeFunctions.gsCStr(iRow) & " AND Col=" & DataTypeFunctions.gsCStr(iCol) & " AND MemberID=" & DataTypeFunctions.glCInt(sMemberID)
-                    If DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsMemberContent", sCond, "*", PublicEnums.wfEnumDataSources.wfCurrent) = 0 Then
+                    If DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsMemberContent", sCond, "*", PublicEnums.wfEnumDataSources.wfDataSourceData) = 0 Then
 
                         lCurCol = iCol
                         sCond = " Row=" & DataTypeFunctions.gsCStr(iRow) & " AND Col>" & iCol & " AND MemberID=" & DataTypeFunctions.glCInt(sMemberID)
-                        lCol = DataMethods.glGetDBValue(oClientInfo, "Min(Col)", "tdPrintFormsMemberContent", sCond, 0, PublicEnums.wfEnumDataSources.wfCurrent)
+                        lCol = DataMethods.glGetDBValue(oClientInfo, "Min(Col)", "tdPrintFormsMemberContent", sCond, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                         ' With no cell above iCol, glGetDBValue returns its default 0. Setting
                         ' lCol to lCurCol then makes lMax 0, so the update changes nothing.
@@ -468,7 +468,7 @@ Partial Public Class ToolFunctions
         ' A row with no cells at all takes the Else branch, deletes nothing and still returns
         ' True.
         sCond = " Row=" & DataTypeFunctions.glCInt(sRow) & " AND MemberID=" & DataTypeFunctions.glCInt(sMemberID)
-        iCount = DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsMemberContent", sCond, "*", PublicEnums.wfEnumDataSources.wfCurrent)
+        iCount = DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsMemberContent", sCond, "*", PublicEnums.wfEnumDataSources.wfDataSourceData)
         ' A row with a single cell is removed entirely, which also moves the rows below up by one.
         ' Otherwise only the cell goes, and the later cells in the row close the gap.
         If iCount = 1 Then

@@ -21,8 +21,8 @@ Partial Public Class ToolFunctions
 
         gsGetContentDesc = ""
 
-        lDT = Sys.Tools.DataTypeFunctions.glCInt(Sys.Data.DataMethods.gsGetDBValueCache(oClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & CStr(lMemberID),, Sys.Data.PublicEnums.wfEnumDataSources.wfImmediate))
-        lDesignType = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DesignType", "tdPrintFormsMemberTypes", "MemberTypeID=" & lDT,, Sys.Data.PublicEnums.wfEnumDataSources.wfImmediate)
+        lDT = Sys.Tools.DataTypeFunctions.glCInt(Sys.Data.DataMethods.gsGetDBValueCache(oClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & CStr(lMemberID),, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
+        lDesignType = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DesignType", "tdPrintFormsMemberTypes", "MemberTypeID=" & lDT,, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         sSQL = "SELECT * FROM tdPrintFormsMemberContent WHERE MemberID=" & lMemberID & " AND Row=" & lRow & " AND Col=" & lCol
 
@@ -96,7 +96,7 @@ Partial Public Class ToolFunctions
                             If sSection = "InfoView" Then
 
                                 sSQL = "SELECT * FROM tsInfoViews WHERE InfoViewName = " & Sys.Data.DataTools.gsStr2Sql(sID)
-                                rsAmount = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfHeed)
+                                rsAmount = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                                 If Not rsAmount.EOF Then
                                     ' Descriptions are joined with "&nbsp" and have apostrophes
                                     ' removed. A name with no matching row adds nothing.
@@ -104,7 +104,7 @@ Partial Public Class ToolFunctions
                                 End If
                             Else
                                 sSQL = "SELECT * FROM tsDataViewFields WHERE DataViewName = " & Sys.Data.DataTools.gsStr2Sql(sSection) & " AND FieldName=" & Sys.Data.DataTools.gsStr2Sql(sID)
-                                rsAmount = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfHeed)
+                                rsAmount = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                                 If Not rsAmount.EOF Then
                                     sInfoViews = sInfoViews & Sys.Tools.BasicFunctions.IIf(sInfoViews <> "", "&nbsp", "") & Sys.Tools.StringFunctions.Replace(Sys.Main.Dictionary.gsTranslate(oClientInfo, rsAmount("FieldDesc").sValue), "'", "")
                                 End If
@@ -242,7 +242,7 @@ Partial Public Class ToolFunctions
             Dim bSmallPdf As Boolean
             Dim bError As Boolean = False
 
-            lBatchTypeID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BatchTypeID", "tsPrintBatches", "BatchID=" & lBatchID,, Sys.Data.PublicEnums.wfEnumDataSources.wfImmediate)
+            lBatchTypeID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BatchTypeID", "tsPrintBatches", "BatchID=" & lBatchID,, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             ' The sort expression comes from a general property per batch type, such as
             ' BatchPrint_OrderBy_2, and is appended to the SQL as it stands.
             sOrderBy = Sys.Main.GeneralProperties.gsGetGeneralProperty(oClientInfo, "BatchPrint_OrderBy_" & lBatchTypeID)

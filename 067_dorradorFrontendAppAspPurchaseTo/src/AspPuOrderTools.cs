@@ -132,7 +132,7 @@ namespace dorrador.FrontendApp.AspPurchaseTools
                             else if (sColumnName == "Price")
                             {
                                 oCurrentPos.oMember.set_Prop(sColumnName, oChildNode.text);
-                                int lDecimals = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + DataTools.gsStr2Sql(oOrder.oMember.get_sProp("CurrUnit")), 2, PublicEnums.wfEnumDataSources.wfDataSourceCoreData);
+                                int lDecimals = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + DataTools.gsStr2Sql(oOrder.oMember.get_sProp("CurrUnit")), 2, PublicEnums.wfEnumDataSources.wfDataSourceData);
                                 if (oCurrentPos.oMember.get_lProp("PriceDecimals") == -1)
                                     oCurrentPos.oMember.set_Prop("Price", DataTypeFunctions.gcRound(oCurrentPos.oMember.get_cProp("Price"), lDecimals));
                                 else
@@ -199,7 +199,7 @@ namespace dorrador.FrontendApp.AspPurchaseTools
 
                 var sFilter = "CreateInDialog<>0 And MenuPosition>-1";
                 sFilter = DataTools.gsClauseAnd(sFilter, EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "PurchaseOrderTypes"));
-                oRS = DataMethods.grsGetDBRecordset(oClientInfo, "OrderType,TypeDesc,MenuPosition,Edition", "tdPurchaseOrderTypes", sFilter, "", "MenuPosition", PublicEnums.wfEnumDataSources.wfDataSourceCoreData);
+                oRS = DataMethods.grsGetDBRecordset(oClientInfo, "OrderType,TypeDesc,MenuPosition,Edition", "tdPurchaseOrderTypes", sFilter, "", "MenuPosition", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!oRS.EOF)
                 {
                     if (Sys.Permissions.Editions.gbCheckUserEditions(oClientInfo, oRS.get_Fields("Edition").sValue) && mbCheckAllowedOrderTypes(oRS.get_Fields("OrderType").sValue, sAllowedOrders))

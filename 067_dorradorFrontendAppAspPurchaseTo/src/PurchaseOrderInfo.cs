@@ -40,16 +40,16 @@ namespace dorrador.FrontendApp.AspPurchaseTools
 			if (Sys.Permissions.Editions.gbCheckDBEditions(oClientInfo, "KFM2,WWS,FIL") == false) { return ""; }
 
 			// Check notification flags
-			if (DataMethods.glGetDBValue(oClientInfo, "WarehouseStock", "tdPurchaseOrderTypes", "OrderType=" + oPurchaseOrder.oMember.get_lProp("OrderType").ToString(), 0, PublicEnums.wfEnumDataSources.dsDefault) != -1) { return ""; }
+			if (DataMethods.glGetDBValue(oClientInfo, "WarehouseStock", "tdPurchaseOrderTypes", "OrderType=" + oPurchaseOrder.oMember.get_lProp("OrderType").ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != -1) { return ""; }
 
 			// Check product
 			if (oPurchasePos.oMember.get_cProp("UnitConversion") != 0M) { cQuantity = cQuantity * oPurchasePos.oMember.get_cProp("UnitConversion"); }
 
-			rec = DataMethods.grsGetDBRecordset(oClientInfo, "BaseUnit, BaseDecimals,Stock,StockNotification,ProductType", "tdProducts", "ProductID=" + oPurchasePos.oMember.get_lProp("ProductID").ToString(), "", "", PublicEnums.wfEnumDataSources.dsDefault);
+			rec = DataMethods.grsGetDBRecordset(oClientInfo, "BaseUnit, BaseDecimals,Stock,StockNotification,ProductType", "tdProducts", "ProductID=" + oPurchasePos.oMember.get_lProp("ProductID").ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (rec.EOF) { rec.Close(); return ""; }
 			// Only product types flagged IsStock are checked. Service or non-stock types fall
 			// through to the empty result.
-			if (DataMethods.glGetDBValue(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + rec.get_Fields("ProductType").lValue.ToString(), 0, PublicEnums.wfEnumDataSources.dsDefault) != 0)
+			if (DataMethods.glGetDBValue(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + rec.get_Fields("ProductType").lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0)
 			{
 				// Check stock
 				cStock = -cQuantity;
@@ -192,9 +192,9 @@ namespace dorrador.FrontendApp.AspPurchaseTools
 						// Collection type flags decide whether discount lines are printed and
 						// whether later payments are skipped. They stay at the last values read
 						// when a payment has no collection type.
-						bCashDiscount = DataMethods.glGetDBValue(oClientInfo, "PrintCashDiscount", "tdCollectionTypes", "CollectionTypeID=" + sCollectionType.gs2Sql(), 0, PublicEnums.wfEnumDataSources.dsDefault) != 0;
+						bCashDiscount = DataMethods.glGetDBValue(oClientInfo, "PrintCashDiscount", "tdCollectionTypes", "CollectionTypeID=" + sCollectionType.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
 						sPayInfo = DataMethods.gsGetDBValue(oClientInfo, "CollectionTypeDesc", "tdCollectionTypes", "CollectionTypeID=" + sCollectionType.gs2Sql());
-						bStop = DataMethods.gbGetDBValue(oClientInfo, "StopPrintText", "tdCollectionTypes", "CollectionTypeID=" + sCollectionType.gs2Sql(),false, PublicEnums.wfEnumDataSources.dsDefault);
+						bStop = DataMethods.gbGetDBValue(oClientInfo, "StopPrintText", "tdCollectionTypes", "CollectionTypeID=" + sCollectionType.gs2Sql(),false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					}
 					if (oPurchaseOrder.Payments.lCount() > 1)
 					{

@@ -150,7 +150,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                                         // The user name from the batch is matched against
                                         // UserInitials in the system data source and quoted with
                                         // gs2Sql, since it comes from stored data.
-                                        sValue = DataMethods.gsGetDBValue(oClientInfo, "UserAddrTitle", "tsUsers", "UserInitials=" + sData.gs2Sql(), "", PublicEnums.wfEnumDataSources.dsaSystem);
+                                        sValue = DataMethods.gsGetDBValue(oClientInfo, "UserAddrTitle", "tsUsers", "UserInitials=" + sData.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                                         break;
                                     }
 

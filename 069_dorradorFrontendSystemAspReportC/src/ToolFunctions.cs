@@ -64,7 +64,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 
 			// PO box fields are not in the passed recordset and are read separately from
 			// tdAddresses by the address ID.
-			var fr = DataMethods.gfrsGetFastRecordset(oClientInfo, "POBox, POPostalCode, POCity", "tdAddresses", "AddressID=" + rs["Address-ID"].lValue, "", "", PublicEnums.wfEnumDataSources.wfDataAuto);
+			var fr = DataMethods.gfrsGetFastRecordset(oClientInfo, "POBox, POPostalCode, POCity", "tdAddresses", "AddressID=" + rs["Address-ID"].lValue, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			string sPOBox = fr[0].sValue;
 			string sPOPostalCode = fr[1].sValue;
 			string sPOCity = fr[2].sValue;

@@ -66,7 +66,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
             {
 
                 string sDBFromDocuments = "tdDocumentReferences DR INNER JOIN tdDocuments D ON D.DocumentID=DR.DocumentID INNER JOIN tsDocumentTypes DT ON DT.DocumentTypeID=D.DocumentType";
-                int lDocumentID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, $"DR.DocumentID", sDBFromDocuments, $"DR.ReferenceID={lAddressID} AND DR.TypeID=1 AND DT.DocumentType='Image' AND DR.IsMainPicture = -1", 0, PublicEnums.wfEnumDataSources.wlDefaultApplication);
+                int lDocumentID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, $"DR.DocumentID", sDBFromDocuments, $"DR.ReferenceID={lAddressID} AND DR.TypeID=1 AND DT.DocumentType='Image' AND DR.IsMainPicture = -1", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 string sLinkFileName = "";
                 bool bSSL = false;
                 if (StringFunctions.LCase(SysOptions.get_sOption("ForceDocumentsSSL", oClientInfo.sAppName)) == "true" || oClientInfo.bSSLRequest) bSSL = true;

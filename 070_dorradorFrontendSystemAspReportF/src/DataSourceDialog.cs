@@ -36,7 +36,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
 			}
 
 			// Übergeordneten Sektionsblock Positions-Kopf,Positions-Fuß,Seite suchen
-			int lDocumentGroupID = DataMethods.glGetDBValue(this.oClientInfo, "ParentSectionID", "tdSmartReportSections", "SectionID=" + this.lSectionID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+			int lDocumentGroupID = DataMethods.glGetDBValue(this.oClientInfo, "ParentSectionID", "tdSmartReportSections", "SectionID=" + this.lSectionID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (lDocumentGroupID == 0)
 			{
@@ -48,7 +48,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
 				return true;
 			}
 
-			string sDocumentDSrc = DataMethods.gsGetDBValue(this.oClientInfo, "DataSource", "tdSmartReportSections", "SectionID=" + lDocumentGroupID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+			string sDocumentDSrc = DataMethods.gsGetDBValue(this.oClientInfo, "DataSource", "tdSmartReportSections", "SectionID=" + lDocumentGroupID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (string.IsNullOrEmpty(sDocumentDSrc) || !sDocumentDSrc.Contains(";"))
 			{

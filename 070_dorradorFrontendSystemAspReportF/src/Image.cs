@@ -69,7 +69,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
                     if (!string.IsNullOrEmpty(sDynValue)) lDocumentID = sDynValue.glCInt();
 					if (lDocumentID != 0)
 					{
-						string lDocumentType = DataMethods.gsGetDBValue(this.oClientInfo, "DT.DocumentType", "tddocuments D INNER JOIN tsDocumentTypes DT ON DT.DocumentTypeID = D.DocumentType", "D.DocumentID=" + lDocumentID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+						string lDocumentType = DataMethods.gsGetDBValue(this.oClientInfo, "DT.DocumentType", "tddocuments D INNER JOIN tsDocumentTypes DT ON DT.DocumentTypeID = D.DocumentType", "D.DocumentID=" + lDocumentID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						if (!"Image Link".Contains(lDocumentType)) lDocumentID = 0;
 					}
                 }

@@ -50,7 +50,7 @@ namespace dorrador.FrontendSystem.AspReports
             // characters that are not allowed inside element text.
             mstrExport.bAppend("<ExportSecret>" + XmlFunctions.gsXMLEncode(XmlFunctions.gsXMLEncrypt(sExportSecretInfos, "<EXPORT_SECRET_KEY>")) + "</ExportSecret>" + StringFunctions.vbCrLf());
             mstrExport.bAppend("</VersionInfos>" + StringFunctions.vbCrLf());
-            Recordset rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReports", "ReportID=" + lReportID.ToString(), "", "", PublicEnums.wfEnumDataSources.DBOnly);
+            Recordset rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReports", "ReportID=" + lReportID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Each column of the report row becomes an element named after the column. These
             // elements sit directly under SmartReport with no wrapper, so a column name must also
             // be a valid XML element name. If the report ID does not exist, nothing is written
@@ -69,7 +69,7 @@ namespace dorrador.FrontendSystem.AspReports
                 rsReport.MoveNext();
             }
             mstrExport.bAppend("<PageSettings>" + StringFunctions.vbCrLf());
-            rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartREportPageSettings", "ReportID=" + lReportID.ToString(), "", "", PublicEnums.wfEnumDataSources.DBOnly);
+            rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartREportPageSettings", "ReportID=" + lReportID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsReport.EOF)
             {
                 foreach (Field oField in rsReport.Fields)
@@ -84,7 +84,7 @@ namespace dorrador.FrontendSystem.AspReports
             mstrExport.bAppend("</PageSettings>" + StringFunctions.vbCrLf());
             mstrExport.bAppend("<ShowConditions>" + StringFunctions.vbCrLf());
             // Only conditions with a ConditionType other than 0 are exported.
-            rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportShowConditions", "ConditionType <> 0 AND ReportID=" + lReportID.ToString(), "", "", PublicEnums.wfEnumDataSources.DBOnly);
+            rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportShowConditions", "ConditionType <> 0 AND ReportID=" + lReportID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsReport.EOF)
             {
                 mstrExport.bAppend("<ShowCondition>" + StringFunctions.vbCrLf());
@@ -103,7 +103,7 @@ namespace dorrador.FrontendSystem.AspReports
             // Combinations are chosen through a join with their condition, so they are exported
             // whether or not that condition's ConditionType is 0. Only the columns of the
             // combination table are written.
-            rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "C.*", "tdSmartReportShowConditionCombinations C INNER JOIN tdSmartReportShowConditions S ON S.ConditionID=C.ConditionID", "S.ReportID=" + lReportID.ToString(), "", "", PublicEnums.wfEnumDataSources.DBOnly);
+            rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "C.*", "tdSmartReportShowConditionCombinations C INNER JOIN tdSmartReportShowConditions S ON S.ConditionID=C.ConditionID", "S.ReportID=" + lReportID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsReport.EOF)
             {
                 mstrExport.bAppend("<ShowConditionCombination>" + StringFunctions.vbCrLf());
@@ -121,7 +121,7 @@ namespace dorrador.FrontendSystem.AspReports
             mstrExport.bAppend("<Sections>" + StringFunctions.vbCrLf());
             // Sections are sorted by ParentSectionID, so sections come in order of their parent's
             // ID. An importer that relies on this order when creating them should keep the sort.
-            rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportSections", "ReportID=" + lReportID.ToString(), "", "ParentSectionID", PublicEnums.wfEnumDataSources.DBOnly);
+            rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportSections", "ReportID=" + lReportID.ToString(), "", "ParentSectionID", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsReport.EOF)
             {
                 Recordset rsReport2;
@@ -137,7 +137,7 @@ namespace dorrador.FrontendSystem.AspReports
                 // Fields, their properties and their texts are nested under the section that owns
                 // them. This needs one query per section and one more per field for each child
                 // table, so the number of queries grows with the size of the report.
-                rsReport2 = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportFields", "SectionID=" + rsReport["SectionID"].lValue.ToString(), "", "", PublicEnums.wfEnumDataSources.DBOnly);
+                rsReport2 = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportFields", "SectionID=" + rsReport["SectionID"].lValue.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rsReport2.EOF)
                 {
                     Recordset rsReport3;
@@ -153,7 +153,7 @@ namespace dorrador.FrontendSystem.AspReports
                     mstrExport.bAppend("<FieldProperties>" + StringFunctions.vbCrLf());
                     // FieldID is read through lValue, so the key is used as a number when the
                     // child rows are loaded.
-                    rsReport3 = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportFieldProperties", "FieldID=" + rsReport2["FieldID"].lValue.ToString(), "", "", PublicEnums.wfEnumDataSources.DBOnly);
+                    rsReport3 = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportFieldProperties", "FieldID=" + rsReport2["FieldID"].lValue.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!rsReport3.EOF)
                     {
                         mstrExport.bAppend("<FieldProperty>" + StringFunctions.vbCrLf());
@@ -169,7 +169,7 @@ namespace dorrador.FrontendSystem.AspReports
                     }
                     mstrExport.bAppend("</FieldProperties>" + StringFunctions.vbCrLf());
                     mstrExport.bAppend("<FieldTexts>" + StringFunctions.vbCrLf());
-                    rsReport4 = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportFieldTexts", "FieldID=" + rsReport2["FieldID"].lValue.ToString(), "", "", PublicEnums.wfEnumDataSources.DBOnly);
+                    rsReport4 = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportFieldTexts", "FieldID=" + rsReport2["FieldID"].lValue.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!rsReport4.EOF)
                     {
                         mstrExport.bAppend("<FieldText>" + StringFunctions.vbCrLf());
@@ -193,7 +193,7 @@ namespace dorrador.FrontendSystem.AspReports
             }
             mstrExport.bAppend("</Sections>" + StringFunctions.vbCrLf());
             mstrExport.bAppend("<Formats>" + StringFunctions.vbCrLf());
-            rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportFormats", "ReportID=" + lReportID.ToString(), "", "", PublicEnums.wfEnumDataSources.DBOnly);
+            rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportFormats", "ReportID=" + lReportID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsReport.EOF)
             {
                 Recordset rsReport5;
@@ -208,7 +208,7 @@ namespace dorrador.FrontendSystem.AspReports
                 mstrExport.bAppend("<FormatStyles>" + StringFunctions.vbCrLf());
                 // Styles are nested under their format in the same way fields are nested under
                 // sections.
-                rsReport5 = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportFormatStyles", "FormatID=" + rsReport["FormatID"].lValue.ToString(), "", "", PublicEnums.wfEnumDataSources.DBOnly);
+                rsReport5 = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportFormatStyles", "FormatID=" + rsReport["FormatID"].lValue.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rsReport5.EOF)
                 {
                     mstrExport.bAppend("<FormatStyle>" + StringFunctions.vbCrLf());

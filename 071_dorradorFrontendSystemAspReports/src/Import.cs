@@ -105,7 +105,7 @@ namespace dorrador.FrontendSystem.AspReports
 
             //Speichern...
             sDBFields = String.Empty; sDBValues = String.Empty;
-            if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReports", "", "", "", PublicEnums.wfEnumDataSources.wfWritable), String.Empty, ref sDBFields, ref sDBValues))
+            if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReports", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData), String.Empty, ref sDBFields, ref sDBValues))
             {
                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Importieren. Es konnte kein neuer Bericht importiert werden."));
                 return 0;
@@ -134,7 +134,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                 //Speichern...
                 sDBFields = String.Empty; sDBValues = String.Empty;
-                if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportFormats", "", "", "", PublicEnums.wfEnumDataSources.wfWritable), String.Empty, ref sDBFields, ref sDBValues))
+                if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportFormats", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData), String.Empty, ref sDBFields, ref sDBValues))
                 {
                     oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Importieren. Ein Format konnte nicht importiert werden."));
                     return 0;
@@ -157,7 +157,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                     //Speichern...
                     sDBFields = String.Empty; sDBValues = String.Empty;
-                    if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportFormatStyles", "", "", "", PublicEnums.wfEnumDataSources.wfWritable), String.Empty, ref sDBFields, ref sDBValues))
+                    if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportFormatStyles", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData), String.Empty, ref sDBFields, ref sDBValues))
                     {
                         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Importieren. Ein Formatstyle konnte nicht importiert werden."));
                         return 0;
@@ -182,7 +182,7 @@ namespace dorrador.FrontendSystem.AspReports
 
             //Speichern...
             sDBFields = String.Empty; sDBValues = String.Empty;
-            if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportPageSettings", "", "", "", PublicEnums.wfEnumDataSources.wfWritable), String.Empty, ref sDBFields, ref sDBValues))
+            if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportPageSettings", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData), String.Empty, ref sDBFields, ref sDBValues))
             {
                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Importieren. Die Standard Seiteneinstellungen konnten nicht importiert werden."));
                 return 0;
@@ -209,7 +209,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                     //Speichern...
                     sDBFields = String.Empty; sDBValues = String.Empty;
-                    if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportShowConditions", "", "", "", PublicEnums.wfEnumDataSources.wfWritable), String.Empty, ref sDBFields, ref sDBValues))
+                    if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportShowConditions", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData), String.Empty, ref sDBFields, ref sDBValues))
                     {
                         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Importieren. Die Anzeigebedingungen konnten nicht importiert werden."));
                         return 0;
@@ -239,7 +239,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                     //Speichern...
                     sDBFields = String.Empty; sDBValues = String.Empty;
-                    if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportShowConditionCombinations", "", "", "", PublicEnums.wfEnumDataSources.wfWritable), String.Empty, ref sDBFields, ref sDBValues))
+                    if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportShowConditionCombinations", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData), String.Empty, ref sDBFields, ref sDBValues))
                     {
                         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Importieren. Die Kombinations-Anzeigebedingungen konnten nicht importiert werden."));
                         return 0;
@@ -276,7 +276,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                 //Speichern...
                 sDBFields = String.Empty; sDBValues = String.Empty;
-                if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportSections", "", "", "", PublicEnums.wfEnumDataSources.wfWritable), String.Empty, ref sDBFields, ref sDBValues))
+                if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportSections", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData), String.Empty, ref sDBFields, ref sDBValues))
                 {
                     oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Importieren. Eine Sektion konnte nicht importiert werden."));
                     return 0;
@@ -308,7 +308,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                     //Speichern...
                     sDBFields = String.Empty; sDBValues = String.Empty;
-                    if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportFields", "", "", "", PublicEnums.wfEnumDataSources.wfWritable), String.Empty, ref sDBFields, ref sDBValues))
+                    if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportFields", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData), String.Empty, ref sDBFields, ref sDBValues))
                     {
                         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Importieren. Ein Feld konnte nicht importiert werden."));
                         return 0;
@@ -336,7 +336,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                         //Speichern...
                         sDBFields = String.Empty; sDBValues = String.Empty;
-                        if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportFieldProperties", "", "", "", PublicEnums.wfEnumDataSources.wfWritable), String.Empty, ref sDBFields, ref sDBValues))
+                        if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportFieldProperties", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData), String.Empty, ref sDBFields, ref sDBValues))
                         {
                             oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Importieren. Eine Feldeinstellung konnte nicht importiert werden."));
                             return 0;
@@ -362,7 +362,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                             //Speichern...
                             sDBFields = String.Empty; sDBValues = String.Empty;
-                            if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportFieldTexts", "", "", "", PublicEnums.wfEnumDataSources.wfWritable), String.Empty, ref sDBFields, ref sDBValues))
+                            if (!DynamicObjectTools.gbBuildInsertExpression(oClientInfo, doTemp, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportFieldTexts", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData), String.Empty, ref sDBFields, ref sDBValues))
                             {
                                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Importieren. Ein Feldtext konnte nicht importiert werden."));
                                 return 0;

@@ -246,7 +246,7 @@ namespace dorrador.FrontendSystem.AspReports
             qParams.AddParam("FieldID", lFieldID);
             var rs = SysData.DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "FieldType,FieldTop,FieldLeft,FieldWidth,FieldHeight,FieldDesc,SectionID,FieldLevel,ShowConditionID,Invert,HeightType,PositionType,FieldSplitting",
                                                                     "tdSmartReportFields", "FieldID=@FieldID",qParams,"","",
-                                                                    SysData.PublicEnums.wfEnumDataSources.DefaultValue);
+                                                                    SysData.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // No row for the FieldID means initialisation fails, and the field keeps only the
             // client, section and report references.
             if (rs.EOF)

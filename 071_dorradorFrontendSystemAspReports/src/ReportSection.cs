@@ -314,7 +314,7 @@ namespace dorrador.FrontendSystem.AspReports
                              "T.FixSortIndex, S.GroupColumn, S.ColorRotation, S.ColumnCount, S.RowCountType, S.MaxRowCount, S.PageBreak, S.PageBreakCondition, S.PageBreakConditionInvert," +
                              "S.ShowConditionID, S.Invert, S.IsMainDataSource, S.GUID,S.ReferenceGUID,S.ReportID,S.FixSortColumn,S.FixSortDirection";
             string sTables = "tdSmartReportSections S INNER JOIN tdSmartReportSectionTypes T ON T.TypeID=S.SectionType";
-            dorrador.Sys.Data.FastRecordset frs = dorrador.Sys.Data.DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, sFields, sTables, "SectionID=@SectionID", oQP, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+            dorrador.Sys.Data.FastRecordset frs = dorrador.Sys.Data.DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, sFields, sTables, "SectionID=@SectionID", oQP, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!frs.EOF)
             {
                 mlPosIndex = frs[2].lValue;
@@ -358,7 +358,7 @@ namespace dorrador.FrontendSystem.AspReports
                 // parent, GUID and the main-data-source flag stay those of the own row.
                 if (!string.IsNullOrEmpty(this.sReferenceGUID))
                 {
-                    frs = dorrador.Sys.Data.DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, sFields, sTables, "GUID=@GUID", new dorrador.Sys.Data.QueryParams("GUID", this.sReferenceGUID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                    frs = dorrador.Sys.Data.DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, sFields, sTables, "GUID=@GUID", new dorrador.Sys.Data.QueryParams("GUID", this.sReferenceGUID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (frs.EOF)
                         return false;
 
@@ -459,7 +459,7 @@ namespace dorrador.FrontendSystem.AspReports
             {
                 if (this.DatasourceType != wfReportDataSourceTypes.SQLDataSource)
                 {
-                    if (!dorrador.Sys.Data.DataMethods.gbDBExists((ClientInfo)this.moClientInfo, "1", "tdSmartReportWPDataSources", "IsAllowed = -1 AND DataSourceType=" + (short)this.DatasourceType + " AND DataSourceID=" + this.sDataSource.gs2Sql(), PublicEnums.wfEnumDataSources.Database))
+                    if (!dorrador.Sys.Data.DataMethods.gbDBExists((ClientInfo)this.moClientInfo, "1", "tdSmartReportWPDataSources", "IsAllowed = -1 AND DataSourceType=" + (short)this.DatasourceType + " AND DataSourceID=" + this.sDataSource.gs2Sql(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                         return null;
                 }
             }
@@ -533,10 +533,10 @@ namespace dorrador.FrontendSystem.AspReports
                 Sys.Data.QueryParams oQP = new Sys.Data.QueryParams("RPTName", sReportName);
                 // The report source must exist in the master data. Standard reports go through a
                 // helper, all others through a generated report object.
-                if (string.IsNullOrEmpty(sReportName) || !dorrador.Sys.Data.DataMethods.gbDBExistsPQ(moClientInfo, "*", "tsReportingPage", "ReportingName=@RPTName", oQP, PublicEnums.wfEnumDataSources.MasterData))
+                if (string.IsNullOrEmpty(sReportName) || !dorrador.Sys.Data.DataMethods.gbDBExistsPQ(moClientInfo, "*", "tsReportingPage", "ReportingName=@RPTName", oQP, PublicEnums.wfEnumDataSources.wfDataSourceData))
                     return null;
 
-                if (dorrador.Sys.Data.DataMethods.gbDBExistsPQ(moClientInfo, "*", "tsReportingPageStd", "ReportingName=@RPTName", oQP, PublicEnums.wfEnumDataSources.MasterData))
+                if (dorrador.Sys.Data.DataMethods.gbDBExistsPQ(moClientInfo, "*", "tsReportingPageStd", "ReportingName=@RPTName", oQP, PublicEnums.wfEnumDataSources.wfDataSourceData))
                     rsData = dorrador.FrontendSystem.AspReports.SmartReportTools.DataTools.grsGetStdReportRecordset(moClientInfo, sReportName, sParams, lRowCount);
                 else
                 {
@@ -571,7 +571,7 @@ namespace dorrador.FrontendSystem.AspReports
             {
                 if (oReport.bCallFromWebportal)
                 {
-                    if (string.IsNullOrEmpty(this.sDataSource) || !dorrador.Sys.Data.DataMethods.gbGetDBValue(moClientInfo, "AllowWebportal", "tdSmartReportSQLDataSource", "SourceName=" + this.sDataSource.gs2Sql(), false, PublicEnums.wfEnumDataSources.Database))
+                    if (string.IsNullOrEmpty(this.sDataSource) || !dorrador.Sys.Data.DataMethods.gbGetDBValue(moClientInfo, "AllowWebportal", "tdSmartReportSQLDataSource", "SourceName=" + this.sDataSource.gs2Sql(), false, PublicEnums.wfEnumDataSources.wfDataSourceData))
                         return null;
                 }
 
@@ -693,14 +693,14 @@ namespace dorrador.FrontendSystem.AspReports
                     if (!this.bNoReadPermissionOnReferencedSection)
                         frs = dorrador.Sys.Data.DataMethods.gfrsGetFastRecordsetPQ(this.moClientInfo, "F.FieldID, FT.BusinessComponent, FT.BusinessTaskFullName",
                                                                                  "tdSmartReportFields F INNER JOIN tdSmartReportSections S ON S.SectionID=F.SectionID LEFT JOIN tdSmartReportFieldTypes FT ON F.FieldType=FT.TypeID",
-                                                                                 "S.GUID=@GUID", oParams, "", "F.FieldTop,F.FieldLeft", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                                                                                 "S.GUID=@GUID", oParams, "", "F.FieldTop,F.FieldLeft", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     else
                         return;
                 }
                 else
                     frs = dorrador.Sys.Data.DataMethods.gfrsGetFastRecordsetPQ(this.moClientInfo, "F.FieldID, FT.BusinessComponent, FT.BusinessTaskFullName",
                                                                                  "tdSmartReportFields F LEFT JOIN tdSmartReportFieldTypes FT ON F.FieldType=FT.TypeID",
-                                                                                 "SectionID=@SectionID", oParams, "", "F.FieldTop,F.FieldLeft", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                                                                                 "SectionID=@SectionID", oParams, "", "F.FieldTop,F.FieldLeft", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (!frs.EOF)
                 {

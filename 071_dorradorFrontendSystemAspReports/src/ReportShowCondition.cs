@@ -57,7 +57,7 @@ namespace dorrador.FrontendSystem.AspReports
             { // User Defined Condition
                 FastRecordset frsConditions = DataMethods.gfrsGetFastRecordsetPQ(oReport.oClientInfo,
                     "ConditionDesc,ConditionType,CombinationType,ValueType,ValueDataSource,ValueField,CompareOperator,CompareValue,CompareValueSource", "tdSmartReportShowConditions",
-                    "ConditionID=@ConditionID", new QueryParams("ConditionID", lConditionID), "", "", PublicEnums.wfEnumDataSources.DS_ITEMLIST);
+                    "ConditionID=@ConditionID", new QueryParams("ConditionID", lConditionID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (frsConditions.EOF)
                     return false;
                 moReport = oReport;
@@ -177,7 +177,7 @@ namespace dorrador.FrontendSystem.AspReports
                         // collection.
                         FastRecordset frsSubConditions = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo,
                             "CombinationConditionID,Invert", "tdSmartReportShowConditionCombinations",
-                            "ConditionID=@ConditionID", new QueryParams("ConditionID", lConditionID), "", "", PublicEnums.wfEnumDataSources.DS_ITEMLIST);
+                            "ConditionID=@ConditionID", new QueryParams("ConditionID", lConditionID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         // A combination without any sub-condition rows always hides the field,
                         // whether it is And or Or.
@@ -838,11 +838,11 @@ namespace dorrador.FrontendSystem.AspReports
                     // an existence query on tdSmartReportFieldTypes that uses both values as
                     // quoted literals, and the result can be served from a cache.
                     sCompareValue = sCompareValue.Replace("*", "%");
-                    return DataMethods.gbDBExistsCache(moReport.oClientInfo, "*", "tdSmartReportFieldTypes", sValue.gs2Sql() + " like " + sCompareValue.gs2Sql(), PublicEnums.wfEnumDataSources.DS_ITEMLIST);
+                    return DataMethods.gbDBExistsCache(moReport.oClientInfo, "*", "tdSmartReportFieldTypes", sValue.gs2Sql() + " like " + sCompareValue.gs2Sql(), PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 case OP_NOT_LIKE:
                     sCompareValue = sCompareValue.Replace("*", "%");
-                    return !DataMethods.gbDBExistsCache(moReport.oClientInfo, "*", "tdSmartReportFieldTypes", sValue.gs2Sql() + " like " + sCompareValue.gs2Sql(), PublicEnums.wfEnumDataSources.DS_ITEMLIST);
+                    return !DataMethods.gbDBExistsCache(moReport.oClientInfo, "*", "tdSmartReportFieldTypes", sValue.gs2Sql() + " like " + sCompareValue.gs2Sql(), PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             }
             // An operator that is not listed shows the field.

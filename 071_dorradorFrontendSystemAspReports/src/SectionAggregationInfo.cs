@@ -36,7 +36,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                 //create FastRS for all field-config-properties
                 FastRecordset frsSectionProperties = DataMethods.gfrsGetFastRecordset(oClientInfo, "PropertyName, PropertyValue", "tdSmartReportFieldProperties"
-                   , "PropertyName like 'AggregationField%' AND FieldID IN (SELECT FieldID FROM tdSmartReportFields WHERE SectionID=" + this.oSection.lSectionID + " )", "", "", PublicEnums.wfEnumDataSources.wfDBClient);
+                   , "PropertyName like 'AggregationField%' AND FieldID IN (SELECT FieldID FROM tdSmartReportFields WHERE SectionID=" + this.oSection.lSectionID + " )", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (!frsSectionProperties.EOF)
                 {

@@ -257,7 +257,7 @@ namespace dorrador.FrontendSystem.AspReports
             QueryParams oParams = new QueryParams();
             oParams.AddParam("ReportID", lReportID);
 
-            FastRecordset ofrsReport = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, $"ReportDesc,ReportWidth,ReportHeight,DefaultFormat,LanguageSelection,ReportName,PrintPages", "tdSmartReports", "ReportID=@ReportID", oParams, "", "", PublicEnums.wfEnumDataSources.wfMicrosoftDataSource);
+            FastRecordset ofrsReport = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, $"ReportDesc,ReportWidth,ReportHeight,DefaultFormat,LanguageSelection,ReportName,PrintPages", "tdSmartReports", "ReportID=@ReportID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (ofrsReport.EOF)
                 return false;
 
@@ -304,7 +304,7 @@ namespace dorrador.FrontendSystem.AspReports
             // The GUIDs are quoted with gs2Sql and joined into the IN list.
             string sGUIDs = oReference.Select(x => x.sReferenceGUID.gs2Sql()).Aggregate((a, b) => a + "," + b);
 
-            FastRecordset ofrsRef = DataMethods.gfrsGetFastRecordset(oClientInfo, "ReportID", "tdSmartREportSectionS", $"GUID IN ({sGUIDs})", "", "", PublicEnums.wfEnumDataSources.wfMicrosoftDataSource);
+            FastRecordset ofrsRef = DataMethods.gfrsGetFastRecordset(oClientInfo, "ReportID", "tdSmartREportSectionS", $"GUID IN ({sGUIDs})", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!ofrsRef.EOF)
             {
                 // The report's own ID is skipped because its conditions and formats are already
@@ -1374,7 +1374,7 @@ namespace dorrador.FrontendSystem.AspReports
             QueryParams oParams = new QueryParams();
             oParams.AddParam("ReportID", mlReportID);
 
-            FastRecordset ofrsPageSettings = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "BackgroundColor,Color,BorderRight,BorderLeft,BorderTop,BorderBottom,FontFamily,FontSize", "tdSmartReportPageSettings", "ReportID=@ReportID", oParams, "", "", PublicEnums.wfEnumDataSources.wfMicrosoftDataSource);
+            FastRecordset ofrsPageSettings = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "BackgroundColor,Color,BorderRight,BorderLeft,BorderTop,BorderBottom,FontFamily,FontSize", "tdSmartReportPageSettings", "ReportID=@ReportID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (!ofrsPageSettings.EOF)
             {
@@ -1407,7 +1407,7 @@ namespace dorrador.FrontendSystem.AspReports
 
             QueryParams oParams = new QueryParams("ReportID", lReportID);
 
-            FastRecordset ofrsFormats = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "FormatID,FormatName", "tdSmartReportFormats", "ReportID=@ReportID", oParams, "", "", PublicEnums.wfEnumDataSources.wfMicrosoftDataSource);
+            FastRecordset ofrsFormats = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "FormatID,FormatName", "tdSmartReportFormats", "ReportID=@ReportID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!ofrsFormats.EOF)
             {
@@ -1433,7 +1433,7 @@ namespace dorrador.FrontendSystem.AspReports
 
             // Conditions with ID below 2000 are loaded for every report, together with the
             // report's own conditions. Duplicates are skipped in mInitShowCondition.
-            FastRecordset ofrsdbCondition = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "ConditionID", "tdSmartReportShowConditions", "ConditionID < 2000 OR ReportID=@ReportID", new QueryParams("ReportID", lReportID), "", "", PublicEnums.wfEnumDataSources.wfMicrosoftDataSource);
+            FastRecordset ofrsdbCondition = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "ConditionID", "tdSmartReportShowConditions", "ConditionID < 2000 OR ReportID=@ReportID", new QueryParams("ReportID", lReportID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!ofrsdbCondition.EOF)
             {
@@ -1468,7 +1468,7 @@ namespace dorrador.FrontendSystem.AspReports
             QueryParams oParams = new QueryParams();
             oParams.AddParam("ReportID", mlReportID);
 
-            FastRecordset ofrsSectionIDs = DataMethods.gfrsGetFastRecordsetPQ(moClientInfo, "SectionID", "tdSmartReportSections", "ReportID=@ReportID", oParams, "", "", PublicEnums.wfEnumDataSources.wfMicrosoftDataSource);
+            FastRecordset ofrsSectionIDs = DataMethods.gfrsGetFastRecordsetPQ(moClientInfo, "SectionID", "tdSmartReportSections", "ReportID=@ReportID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             ReportSection oReportSection = null;
             while (!ofrsSectionIDs.EOF)
@@ -1500,7 +1500,7 @@ namespace dorrador.FrontendSystem.AspReports
                         break;
 
                     case "$UserDesc$":
-                        sValue = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials =" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfReadOnlyDataSource);
+                        sValue = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials =" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
 
                     case "$CompanyDesc$":
@@ -1510,7 +1510,7 @@ namespace dorrador.FrontendSystem.AspReports
                     // Both spellings resolve to the same division description.
                     case "$DevisionDesc$":
                     case "$DivisionDesc$":
-                        sValue = DataMethods.gsGetDBValue(oClientInfo, "DivisionDesc", "tdDivisions", "DivisionID=" + oClientInfo.oClientProperties.lDivisionNr.ToString(), "", PublicEnums.wfEnumDataSources.wfMicrosoftDataSource);
+                        sValue = DataMethods.gsGetDBValue(oClientInfo, "DivisionDesc", "tdDivisions", "DivisionID=" + oClientInfo.oClientProperties.lDivisionNr.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
 
                     case "$CurrUnit$":

@@ -35,7 +35,7 @@ namespace dorrador.FrontendSystem.AspReports
             QueryParams oParams = new QueryParams();
             oParams.AddParam("ReportID", lReportID);
 
-            if (Data.DataMethods.gbDBExistsPQ(oClientInfo, "ReportID", "tdSmartReports", "tdSmartReports.ReportID=@ReportID", oParams, PublicEnums.wfEnumDataSources.wfDataSourceDB)
+            if (Data.DataMethods.gbDBExistsPQ(oClientInfo, "ReportID", "tdSmartReports", "tdSmartReports.ReportID=@ReportID", oParams, PublicEnums.wfEnumDataSources.wfDataSourceData)
                 == false)
             {
                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Der Bericht existiert nicht"));
@@ -70,7 +70,7 @@ namespace dorrador.FrontendSystem.AspReports
                 "tsReportingPage",
                 "ReportingName=@RPTName",
                 oParams,
-                "", "", PublicEnums.wfEnumDataSources.wfDataSourceSys);
+                "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sComponentName = oFRs[0].sValue;
             sClassName = oFRs[1].sValue;
@@ -112,7 +112,7 @@ namespace dorrador.FrontendSystem.AspReports
             Recordset oRs = Data.DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*",
                 "tdSmartReports",
                 "ReportId=@ReportId",
-                oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (oRs == null || oRs.EOF)
             {
@@ -141,7 +141,7 @@ namespace dorrador.FrontendSystem.AspReports
             if (gbEditable(oClientInfo, lReportID) == false)
                 return 0;
 
-            int lSettingID = Data.DataMethods.glGetDBValue(oClientInfo, "SettingID", "tdSmartReportPageSettings", "ReportID=" + lReportID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceDB);
+            int lSettingID = Data.DataMethods.glGetDBValue(oClientInfo, "SettingID", "tdSmartReportPageSettings", "ReportID=" + lReportID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lSettingID == 0)
             {
@@ -156,7 +156,7 @@ namespace dorrador.FrontendSystem.AspReports
             Recordset rsSettings = Data.DataMethods.grsGetDBRecordset(oClientInfo, "*",
                                               "tdSmartReportPageSettings",
                                               "SettingID=" + lSettingID.ToString(), "", "",
-                                              PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                              PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
             DynamicObject oDynValues = new DynamicObject();
@@ -225,7 +225,7 @@ namespace dorrador.FrontendSystem.AspReports
                 // Ältere Momentos entfernen, max sollten 15 Momentos vorhanden sein
                 FastRecordset frsRecords = DataMethods.gfrsGetFastRecordset(oMainThreadClient, "EntryID", "tdSmartReportMomentoes",
                     "ReportID=" + lReportID.ToString(),
-                    "", "EntryID DESC", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    "", "EntryID DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!frsRecords.EOF && frsRecords.RecordCount > 15)
                 {
                     while (!frsRecords.EOF)
@@ -279,7 +279,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                 // -- Rest:
                 FastRecordset oFRs = Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "FontName,FontDesc", "tdPrintFormFonts",
-                                                "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                                "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (!oFRs.EOF)
                 {
@@ -316,7 +316,7 @@ namespace dorrador.FrontendSystem.AspReports
                 string sUpdateExpression = string.Empty;
 
                 Recordset oRs = Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportFormats",
-                                                                     "FormatID=" + lFormatID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                                                     "FormatID=" + lFormatID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (oRs == null || oRs.EOF)
                 {
@@ -373,7 +373,7 @@ namespace dorrador.FrontendSystem.AspReports
                     if (Data.DataMethods.gbDBExistsPQ(oClientInfo, 
                         "FormatID", "tdSmartREportFormats", 
                         sWhereClause, oParams,
-                        PublicEnums.wfEnumDataSources.wfDataSourceDB))
+                        PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo,
                             "Es gibt in diesem Bericht bereits ein Format mit dem Name '" + sFormatName + "'. Ihre Änderung wurde nicht gespeichert!"));
@@ -396,7 +396,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                 bool bExists = Data.DataMethods.gbDBExistsPQ(oClientInfo,
                     "FormatID", "tdSmartReportFormatStyles",
-                    sWhereClause, oParams, PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    sWhereClause, oParams, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (string.IsNullOrEmpty(sStyleContent))
                 {
@@ -440,7 +440,7 @@ namespace dorrador.FrontendSystem.AspReports
                 string sFormatName = sNewFormatName;
                 int lFormatID = RecordID.glGetNextRecordID(oClientInfo, "tdSmartReportFormats");
                 if (Data.DataMethods.gbDBExists(oClientInfo, "*", "tdSmartReportFormats",
-                        "ReportID=" + lReportID.ToString() + " AND FormatName=" + sFormatName.gs2Sql(), PublicEnums.wfEnumDataSources.wfDataSourceDB))
+                        "ReportID=" + lReportID.ToString() + " AND FormatName=" + sFormatName.gs2Sql(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                     sFormatName += "-" + lFormatID.ToString();
 
                 string sSQLInsert = "INSERT INTO tdSmartReportFormats (FormatID, ReportID, FormatName) VALUES (" +
@@ -457,7 +457,7 @@ namespace dorrador.FrontendSystem.AspReports
                 { 
                     // -- Set Properties like source
                     FastRecordset frsStyles = Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "StyleTag, StyleContent", "tdSmartReportFormatStyles", "FormatID=" + lSourceFormatID.ToString(),
-                                                   "","", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                                   "","", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!frsStyles.EOF)
                     {
                         SmartReportTools.FormatTools.gbSaveFormatStyleValue(oClientInfo, lReportID, lFormatID, frsStyles[0].sValue, frsStyles[1].sValue);
@@ -466,7 +466,7 @@ namespace dorrador.FrontendSystem.AspReports
                     }
                     frsStyles.Close();
 
-                    string sDesc = Data.DataMethods.gsGetDBValue(oClientInfo, "FormatDesc", "tdSmartReportFormats", "FormatID=" + lSourceFormatID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    string sDesc = Data.DataMethods.gsGetDBValue(oClientInfo, "FormatDesc", "tdSmartReportFormats", "FormatID=" + lSourceFormatID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     DynamicObject oDyn = new DynamicObject();
                     oDyn.set_Prop("FormatDesc", sDesc);
@@ -482,7 +482,7 @@ namespace dorrador.FrontendSystem.AspReports
                 FastString sBuf = new FastString();
 
                 var oFRs = Data.DataMethods.gfrsGetFastRecordsetCachePQ(oClientInfo, "StyleTag, StyleContent", "tdSmartReportFormatStyles", 
-                                            "FormatID=@FormaTID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                            "FormatID=@FormaTID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!oFRs.EOF)
                 {
                     sBuf.bAppend(oFRs[0].sValue);
@@ -515,7 +515,7 @@ namespace dorrador.FrontendSystem.AspReports
                 QueryParams oParams = new QueryParams("FormatID", lFormatID);
 
                 string sClassName = Data.DataMethods.gsGetDBValueCachePQ(oClientInfo, "FormatName", "tdSmartReportFormats",
-                    "FormatID=@FormatID", oParams, "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    "FormatID=@FormatID", oParams, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lReportID > 0)
                 {
@@ -585,7 +585,7 @@ namespace dorrador.FrontendSystem.AspReports
                 string sWhereClause = "TextName=@TextName AND FieldID=@FieldID AND LanguageID=@LanguageID";
                 String sTable = "tdSmartReportFieldTexts";
 
-                if (Data.DataMethods.gbDBExistsPQ(oClientInfo, "FieldID", sTable, sWhereClause, oParams, PublicEnums.wfEnumDataSources.wfDataSourceDB) == false)
+                if (Data.DataMethods.gbDBExistsPQ(oClientInfo, "FieldID", sTable, sWhereClause, oParams, PublicEnums.wfEnumDataSources.wfDataSourceData) == false)
                 {
                     string sSQLInsert = "INSERT INTO tdSmartReportFieldTexts (FieldID, TextName, LanguageID, TextContent) VALUES (" +
                         lFieldID.ToString() + "," + sTextName.gs2Sql() + "," + sLanguageID.gs2Sql() + "," + sTextContent.gs2Sql() + ")";
@@ -629,12 +629,12 @@ namespace dorrador.FrontendSystem.AspReports
 
                 sWhereClause = "FieldID=@FieldID AND PropertyName=@PropertyName";
 
-                if (DataMethods.gbDBExistsPQ(oClientInfo, sField, sTable, sWhereClause, oParams, PublicEnums.wfEnumDataSources.wfDataSourceDB) == false)
+                if (DataMethods.gbDBExistsPQ(oClientInfo, sField, sTable, sWhereClause, oParams, PublicEnums.wfEnumDataSources.wfDataSourceData) == false)
                 {
                     string sSQLInsert = "INSERT INTO tdSmartReportFieldProperties(FieldID,PropertyName) " +
                                             " VALUES (" + lFieldID.ToString() + ", " + sPropertyName.gs2Sql() + ") ";
 
-                    DataMethods2.glDBExecute(oClientInfo, sSQLInsert, PublicEnums.wfEnumDataSources.wfDataSourceDB, true);
+                    DataMethods2.glDBExecute(oClientInfo, sSQLInsert, PublicEnums.wfEnumDataSources.wfDataSourceData, true);
                 }
 
                 sSQLUpdate = sField + "=" + sPropertyValue.gs2Sql();
@@ -659,7 +659,7 @@ namespace dorrador.FrontendSystem.AspReports
                 Recordset rsField = Data.DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*", 
                                                                      "tdSmartReportFields",
                                                                      "FieldID=@FieldID",
-                                                                     oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                                                     oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (rsField == null || rsField.EOF)
                 {
@@ -718,7 +718,7 @@ namespace dorrador.FrontendSystem.AspReports
                 }
 
                 int lFieldID = RecordID.glGetNextRecordID(oClientInfo, "tdSmartReportFields");
-                string sFieldDesc = DataMethods.gsGetDBValue(oClientInfo, "TypeDesc", "tdSmartReportFieldTypes", "TypeID=" + lFieldTypeID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                string sFieldDesc = DataMethods.gsGetDBValue(oClientInfo, "TypeDesc", "tdSmartReportFieldTypes", "TypeID=" + lFieldTypeID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sFieldDesc += "-" + lFieldID.ToString();
 
                 string sInsertString = "INSERT INTO tdSmartReportFields (FieldID, SectionID, ReportID, FieldType, FieldDesc) VALUES ("
@@ -764,7 +764,7 @@ namespace dorrador.FrontendSystem.AspReports
                 DynamicObject oDyn = new DynamicObject();
 
                 QueryParams oParams = new QueryParams("FieldID", lFieldID);
-                int lSectionID = DataMethods.glGetDBValuePQ(oClientInfo, "SectionID", "tdSmartREportFields", "FieldID=@FieldID", oParams, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                int lSectionID = DataMethods.glGetDBValuePQ(oClientInfo, "SectionID", "tdSmartREportFields", "FieldID=@FieldID", oParams, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 oParams.AddParam("SectionID", lSectionID);
 
                 FastRecordset oFRSFields = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, 
@@ -772,14 +772,14 @@ namespace dorrador.FrontendSystem.AspReports
                     "tdSmartReportFields",
                     "SectionID=@SectionID AND FieldID<>@FieldID",
                     oParams, "", "(FieldTop + FieldHeight) desc, (FieldLeft + FieldWidth) desc", 
-                    PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (oFRSFields.EOF == false)
                 {
                     // -- Prüfe zunächst mit welchem Offset das nächste Feld platziert werden soll beetwen 2 Feldern
                     oParams.AddParam("ReportID", lReportID );
-                    decimal cReportWidth = DataMethods.gcGetDBValuePQ(oClientInfo, "ReportWidth", "tdSmartREports", "ReportID=@ReportID", oParams, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDB);
-                    int lColumnCount = DataMethods.glGetDBValuePQ(oClientInfo, "ColumnCount", "tdSmartReportSections", "SectionID=@SectionID", oParams, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    decimal cReportWidth = DataMethods.gcGetDBValuePQ(oClientInfo, "ReportWidth", "tdSmartREports", "ReportID=@ReportID", oParams, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    int lColumnCount = DataMethods.glGetDBValuePQ(oClientInfo, "ColumnCount", "tdSmartReportSections", "SectionID=@SectionID", oParams, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lColumnCount > 1)
                         cReportWidth = cReportWidth / lColumnCount;
 
@@ -838,7 +838,7 @@ namespace dorrador.FrontendSystem.AspReports
                     "FieldType,FieldLeft,FieldTop,FieldWidth,FieldHeight,FieldDesc,FieldLevel,ShowConditionID,Invert,HeightType,PositionType,FieldSplitting", 
                     "tdSmartReportFields", 
                     "FieldID=@FieldID",
-                    oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (oRsSource.EOF)
                 {
@@ -864,7 +864,7 @@ namespace dorrador.FrontendSystem.AspReports
                 }
 
                 FastRecordset oFRProperties = Data.DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "PropertyName,PropertyValue", "tdSmartReportFieldProperties", 
-                    "FieldID=@FieldID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    "FieldID=@FieldID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
                 while (!oFRProperties.EOF)
@@ -879,14 +879,14 @@ namespace dorrador.FrontendSystem.AspReports
                             // -- TryFormatCopy
                             string sFormatName = DataMethods.gsGetDBValuePQ(oClientInfo, "FormatName", "tdSmartReportFormats", 
                                  "FormatID=@FormatID", new QueryParams("FormatID", oFRProperties[1].lValue),
-                                 "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                 "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                             if (!string.IsNullOrEmpty(sFormatName))
                             {
                                 // -- Check if Format with Name available
                                 int lTargetFormatID = 0;
                                 lTargetFormatID = DataMethods.glGetDBValue(oClientInfo, "FormatID", "tdSmartReportFormats", "FormatName=" +
-                                    sFormatName.gs2Sql() + " AND ReportID=" + lTargetReportID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                    sFormatName.gs2Sql() + " AND ReportID=" + lTargetReportID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                                 if (lTargetFormatID == 0)
                                     lTargetFormatID = SmartReportTools.FormatTools.glCreateNewFormat(oClientInfo, lTargetReportID, sFormatName, oFRProperties[1].lValue);
@@ -906,7 +906,7 @@ namespace dorrador.FrontendSystem.AspReports
                 }
 
                 FastRecordset oFRSTexts = Data.DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "FieldID,TextName,LanguageID,TextContent", "tdSmartReportFieldTexts",
-                    "FieldID=@FieldID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    "FieldID=@FieldID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
                 while (!oFRSTexts.EOF)
@@ -974,13 +974,13 @@ namespace dorrador.FrontendSystem.AspReports
                 string sDataCode = string.Empty;
                 if (sLanguageID != "*")
                     sDataCode = DataMethods.gsGetDBValueCachePQ(oClientInfo, "TextContent", "tdSmartReportFieldTexts", 
-                                "TextName='DataCode' AND FieldID=@FieldID AND LanguageID=@LanguageID", oParams, "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                "TextName='DataCode' AND FieldID=@FieldID AND LanguageID=@LanguageID", oParams, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (string.IsNullOrEmpty(sDataCode))
                     sDataCode = DataMethods.gsGetDBValueCachePQ(oClientInfo, "TextContent", "tdSmartReportFieldTexts",
-                                "TextName='DataCode' AND FieldID=@FieldID", oParams, "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                "TextName='DataCode' AND FieldID=@FieldID", oParams, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (string.IsNullOrEmpty(sDataCode))
                     sDataCode = DataMethods.gsGetDBValueCache(oClientInfo, "PropertyValue", "tdSmartReportFieldProperties", 
-                                "PropertyName='DataCode' AND FieldID=" + lFieldID.ToString() , "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                "PropertyName='DataCode' AND FieldID=" + lFieldID.ToString() , "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 return sDataCode;
             }
@@ -1048,7 +1048,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                     case 2:
                         sTemplate = Data.DataMethods.gsGetDBValue(oClientInfo, "TemplateName", "tsReportingPageDialogs",
-                            "ReportingName=" + sDataSourceName.gs2Sql(), string.Empty, PublicEnums.wfEnumDataSources.wfDataSourceSys);
+                            "ReportingName=" + sDataSourceName.gs2Sql(), string.Empty, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
                     // -- BusinessObject
                     case 4:
@@ -1109,7 +1109,7 @@ namespace dorrador.FrontendSystem.AspReports
                 Recordset rsSection = Data.DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*", 
                                             "tdSmartReportSections",
                                             "SectionID=@SectionID",
-                                             oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                             oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (rsSection == null || rsSection.EOF)
                 {
@@ -1157,7 +1157,7 @@ namespace dorrador.FrontendSystem.AspReports
             private static bool mbResetSectionPosIndex(Sys.Data.ClientInfo oClientInfo, int lReportID)
             {
                 FastRecordset frSections = DataMethods.gfrsGetFastRecordset(oClientInfo, "TypeID", "tdSmartReportSectionTypes", 
-                                                                        "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                                                        "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 int lParentNr = 0;
                 while(!frSections.EOF)
@@ -1165,7 +1165,7 @@ namespace dorrador.FrontendSystem.AspReports
                     int lPos = 1;
                     FastRecordset frObjects = DataMethods.gfrsGetFastRecordset(oClientInfo, "SectionID, ParentSectionID", "tdSmartReportSections",
                                                                             "ReportID=" + lReportID.ToString() + " AND SectionType=" + frSections[0].lValue.ToString(),
-                                                                            "", "ParentSectionID, PosIndex", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                                                            "", "ParentSectionID, PosIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!frObjects.EOF)
                     {
@@ -1199,12 +1199,12 @@ namespace dorrador.FrontendSystem.AspReports
                 oParams.AddParam("ReportID", lReportID);
 
                 int lSectionType = DataMethods.glGetDBValuePQ(oClientInfo, "SectionType", "tdSmartReportSections",
-                    "SectionID=@SectionID1 AND ReportID=@ReportID", oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    "SectionID=@SectionID1 AND ReportID=@ReportID", oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 oParams.AddParam("SectionType", lSectionType);
 
                 int lCurPos = DataMethods.glGetDBValuePQ(oClientInfo, "PosIndex", "tdSmartReportSections",
-                    "ReportID=@ReportID AND SectionID=@SectionID1", oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    "ReportID=@ReportID AND SectionID=@SectionID1", oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 int lOldPos = lCurPos;
 
@@ -1214,7 +1214,7 @@ namespace dorrador.FrontendSystem.AspReports
                     lCurPos += 1;
 
                 int lNewSectionID = DataMethods.glGetDBValuePQ(oClientInfo, "SectionID", "tdSmartReportSections",
-                    "ReportID=@ReportID AND SectionType=@SectionType AND PosIndex=" + lCurPos.ToString(), oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    "ReportID=@ReportID AND SectionType=@SectionType AND PosIndex=" + lCurPos.ToString(), oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 oParams.AddParam("SectionID2", lNewSectionID);
 
@@ -1244,7 +1244,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                 FastRecordset frDependents = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo,
                                     "SectionID", "tdSmartReportSections", "ReportID=@ReportID AND (SectionID=@SectionID OR ParentSectionID=@SectionID)", oParams,
-                                    "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                    "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
                 if (frDependents.EOF)
@@ -1257,7 +1257,7 @@ namespace dorrador.FrontendSystem.AspReports
                 {
                     // -- Remove Fields in Section:
                     if (Data.DataMethods.gbDBExists(oClientInfo, "*", "tdSmartReportSections", "ReportID=" + lReportID.ToString() +
-                                                     " AND SectionID=" + frDependents[0].lValue.ToString() , PublicEnums.wfEnumDataSources.wfDataSourceDB))
+                                                     " AND SectionID=" + frDependents[0].lValue.ToString() , PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         DataMethods2.glDBDelete(oClientInfo, "tdSmartReportFieldProperties",
                          "FieldID IN (SELECT FieldID FROM tdSmartReportFields WHERE " + 
@@ -1290,7 +1290,7 @@ namespace dorrador.FrontendSystem.AspReports
                     return 0;
 
                 var oRsRefSection = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportSections", "SectionID=" + lRefSectionID.ToString(), "", "",
-                    PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (SmartReportTools.Permissions.gbCheckPermission(oClientInfo, oRsRefSection.get_Item("ReportID").lValue, Permissions.SmartReportPermissions.ReadPermission) == false)
                 {
@@ -1331,7 +1331,7 @@ namespace dorrador.FrontendSystem.AspReports
                 if ( (lSectionTypeID == 7) && (lParentSectionID > 0))
                 {
                     if (Data.DataMethods.gbDBExists(oClientInfo, "*", "tdSmartReportSections",
-                        "ParentSectionID=" + lParentSectionID.ToString() + " AND SectionType=" + lSectionTypeID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceDB))
+                        "ParentSectionID=" + lParentSectionID.ToString() + " AND SectionType=" + lSectionTypeID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Diese Sektion kann nur einmal in einem Positionsblock vorhanden sein."));
                         return 0;
@@ -1358,11 +1358,11 @@ namespace dorrador.FrontendSystem.AspReports
                 FastRecordset frSectTypeDesc = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "TypeDesc",
                                                                                     "tdSmartReportSectionTypes",
                                                                                     "TypeID=@SectionTypeID",
-                                                                                    oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                                                                    oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 int lPosIndex;
 
                 lPosIndex = DataMethods.glGetDBValuePQ(oClientInfo, "MAX(PosIndex)", "tdSmartReportSections",
-                    "ReportID=@ReportID AND SectionType=@SectionTypeID AND ParentSectionID=@ParentID", oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    "ReportID=@ReportID AND SectionType=@SectionTypeID AND ParentSectionID=@ParentID", oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 lPosIndex++;
 
@@ -1395,7 +1395,7 @@ namespace dorrador.FrontendSystem.AspReports
                 if (gbEditable(oClientInfo, lTargetReportID) == false)
                     return 0;
 
-                int lSourceReportID = DataMethods.glGetDBValue(oClientInfo, "ReportID", "tdSmartReportSections", "SectionID=" + lSourceSectionID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                int lSourceReportID = DataMethods.glGetDBValue(oClientInfo, "ReportID", "tdSmartReportSections", "SectionID=" + lSourceSectionID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lSourceReportID > 0 && SmartReportTools.Permissions.gbCheckPermission(oClientInfo, lSourceReportID, Permissions.SmartReportPermissions.ReadPermission) == false)
                 {
                     oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Kopieren nicht möglich. Sie haben für den Quellbericht keine Leseberechtigung."));
@@ -1405,7 +1405,7 @@ namespace dorrador.FrontendSystem.AspReports
                 QueryParams oParams = new QueryParams("SectionID", lSourceSectionID);
 
                 Recordset rsSource = Data.DataMethods.grsGetDBRecordsetPQ(oClientInfo, "SectionType,SectionHeight,SectionDesc,DataSource,DataSourceParams,GroupColumn,GroupColumnDesc,ColumnCount,ColorRotation,PageBreak,PageBreakCondition,PageBreakConditionInvert,ShowConditionID,Invert,IsMainDataSource,FixSortColumn,FixSortDirection,ReferenceGUID", 
-                                                "tdSmartReportSections", "SectionID=@SectionID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                                "tdSmartReportSections", "SectionID=@SectionID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (rsSource.EOF)
                 {
@@ -1436,14 +1436,14 @@ namespace dorrador.FrontendSystem.AspReports
 
                 if (bCopyFields)
                 {
-                    FastRecordset oFRs = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "FieldID", "tdSmartReportFields", "SectionID=@SectionID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    FastRecordset oFRs = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "FieldID", "tdSmartReportFields", "SectionID=@SectionID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!oFRs.EOF)
                     {
                         SmartReportTools.FieldTools.glCopyField(oClientInfo, lTargetReportID, lNewSectionID, oFRs[0].lValue, bTryCopyFieldFormats);
                         oFRs.MoveNext();
                     }
                 }
-                FastRecordset oFRsChildSections = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "SectionID", "tdSmartReportSections", "ParentSectionID=@ParentSectionID", new QueryParams("ParentSectionID", lSourceSectionID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                FastRecordset oFRsChildSections = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "SectionID", "tdSmartReportSections", "ParentSectionID=@ParentSectionID", new QueryParams("ParentSectionID", lSourceSectionID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!oFRsChildSections.EOF)
                 {
                     glCopySection(oClientInfo, lTargetReportID, lNewSectionID, oFRsChildSections[0].lValue, bCopyFields, bTryCopyFieldFormats);
@@ -1457,7 +1457,7 @@ namespace dorrador.FrontendSystem.AspReports
             {
                 QueryParams oParams = new QueryParams("SectionID", lSectionID);
 
-                String sGUID = DataMethods.gsGetDBValuePQ(oClientInfo, "GUID", "tdSmartReportSections", "SectionID=@SectionID", oParams, "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                String sGUID = DataMethods.gsGetDBValuePQ(oClientInfo, "GUID", "tdSmartReportSections", "SectionID=@SectionID", oParams, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (string.IsNullOrEmpty(sGUID))
                 {
@@ -1478,7 +1478,7 @@ namespace dorrador.FrontendSystem.AspReports
                 oParams.AddParam("ConditionID", lConditionID);
 
                 return DataMethods.gbDBExistsPQ(oClientInfo, "*", "tdSmartReportShowConditions", "ConditionID=@ConditionID AND ReportID=@ReportID"
-                    , oParams, PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    , oParams, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             public static int glCopyShowCondition(Sys.Data.ClientInfo oClientInfo, 
                                                     int lSourceConditionID, int lTargetReportID)
@@ -1499,7 +1499,7 @@ namespace dorrador.FrontendSystem.AspReports
 
 
                 Recordset oRsMainCondition = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*", "tdSmartReportShowConditions",
-                    "ConditionID=@ConditionID", new QueryParams("ConditionID", lSourceConditionID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    "ConditionID=@ConditionID", new QueryParams("ConditionID", lSourceConditionID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (oRsMainCondition.EOF)
                 {
@@ -1528,7 +1528,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                 string sFields = string.Empty;
                 string sValues = string.Empty;
-                if (DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oDynValues, DataMethods.grsGetDBRecordset(oClientInfo, "Top 1 *", "tdSmartReportShowConditions", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB),
+                if (DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oDynValues, DataMethods.grsGetDBRecordset(oClientInfo, "Top 1 *", "tdSmartReportShowConditions", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData),
                                             string.Empty, out sFields, out sValues) == false)
                 {
                     oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Kopieren einer Anzeigebedingung"));
@@ -1543,7 +1543,7 @@ namespace dorrador.FrontendSystem.AspReports
                 ClientValues.gbSetClientValue(oClientInfo, "SR_ShowCondition_Transfere_" + lTargetReportID.ToString() + "_" + lSourceConditionID.ToString(), lNewConditionID);
 
                 Recordset oRsCombinations = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "C.*,S.ConditionType", "tdSmartReportShowConditionCombinations C INNER JOIN tdSmartreportShowConditions S ON C.ConditionID = S.ConditionID",
-                           "C.ConditionID=@ConditionID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                           "C.ConditionID=@ConditionID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (oRsCombinations.EOF)
                     return lNewConditionID;
@@ -1563,7 +1563,7 @@ namespace dorrador.FrontendSystem.AspReports
                         oDynValues.set_Prop("CombinationConditionID", glCopyShowCondition(oClientInfo, oDynValues.get_lProp("CombinationConditionID", 0), lTargetReportID));
 
                     if (DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oDynValues, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportShowConditionCombinations", "", "", "",
-                        PublicEnums.wfEnumDataSources.wfDataSourceDB), ("ConditionType"), out sFields, out sValues) == false)
+                        PublicEnums.wfEnumDataSources.wfDataSourceData), ("ConditionType"), out sFields, out sValues) == false)
                     {
                         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Kopieren einer Kombinations-Bedingung"));
                         return 0;
@@ -1597,7 +1597,7 @@ namespace dorrador.FrontendSystem.AspReports
                     return false;
                 
                 Recordset oRsCondition = DataMethods.grsGetDBRecordset(oClientInfo, "*","tdSmartReportShowConditions", 
-                    "ConditionID=" + lConditionID.ToString(),"", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    "ConditionID=" + lConditionID.ToString(),"", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 string sUpdateExpression = string.Empty;
                 DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oDynValues, oRsCondition, "ConditionID, ConditionType, ReportID", out sUpdateExpression);
@@ -1681,21 +1681,21 @@ namespace dorrador.FrontendSystem.AspReports
                 {
                     case 1:
                         sResult = Data.DataMethods.gsGetDBValue(oClientInfo, "UserDataviewDesc", "tsUserDataViews", "UserDataViewID=" +
-                            DataTypeFunctions.glCInt(sName).ToString(), "ERROR! NOT FOUND", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                            DataTypeFunctions.glCInt(sName).ToString(), "ERROR! NOT FOUND", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
 
                     case 2:
                         sResult = Data.DataMethods.gsGetDBValue(oClientInfo, "ReportingDesc", "tsReportingPage", "ReportingName=" + sName.gs2Sql(),
-                            "ERROR! NOT FOUND", PublicEnums.wfEnumDataSources.wfDataSourceSys);
+                            "ERROR! NOT FOUND", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
 
                     case 3:
                         sResult = Data.DataMethods.gsGetDBValue(oClientInfo, "SourceDesc", "tdSmartReportSQLDataSource", "SourceName=" + sName.gs2Sql(),
-                            "ERROR! NOT FOUND", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                            "ERROR! NOT FOUND", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
                     case 4:
                         sResult = Data.DataMethods.gsGetDBValue(oClientInfo, "ObjectDesc", "tdSmartReportBusinessObjects", "ObjectName=" + sName.gs2Sql(),
-                            "ERROR! NOT FOUND", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                            "ERROR! NOT FOUND", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
 
                     default: break;
@@ -1721,7 +1721,7 @@ namespace dorrador.FrontendSystem.AspReports
             public static bool gbGetReportDataSources(Sys.Data.ClientInfo oClientInfo, int lReportID, bool bAppendMainDataSource, ref string sIds, ref string sDescs)
             {
                 FastRecordset oFRs = DataMethods.gfrsGetFastRecordset(oClientInfo, "SectionID, SectionDesc, DataSource", "tdSmartReportSections",
-                    "DataSource IS NOT NULL AND ReportID=" + lReportID.ToString(), "", "PosIndex", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                    "DataSource IS NOT NULL AND ReportID=" + lReportID.ToString(), "", "PosIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (oFRs.EOF)
                 {
@@ -2335,21 +2335,21 @@ namespace dorrador.FrontendSystem.AspReports
             {
                 if (lPositionContainerSectionID == 0 && lReportID > 0)
                     lPositionContainerSectionID = Data.DataMethods.glGetDBValue(oClientInfo, "SectionID", "tdSmartReportSections",
-                          "ReportID=" + lReportID.ToString() + " AND IsMainDataSource=-1", 0, Data.PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                          "ReportID=" + lReportID.ToString() + " AND IsMainDataSource=-1", 0, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lPositionContainerSectionID == 0)
                     return false;
 
                 int lLocalSectionId = Data.DataMethods.glGetDBValue(oClientInfo, "Ref.SectionID", "tdSmartReportSections S "
                     + "INNER JOIN tdSmartReportSections Ref ON S.ReferenceGUID = Ref.GUID",
-                                         "ISNULL(S.ReferenceGUID, '') <> '' AND  S.SectionID=" + lPositionContainerSectionID.ToString(), 0, Data.PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                         "ISNULL(S.ReferenceGUID, '') <> '' AND  S.SectionID=" + lPositionContainerSectionID.ToString(), 0, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lLocalSectionId > 0)
                     lPositionContainerSectionID = lLocalSectionId;
 
                 FastRecordset frs = Data.DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "DataSource,DataSourceParams", "tdSmartREportSections",
                                                                             "SectionID=@SectionID", new QueryParams("SectionID", lPositionContainerSectionID), "", "",
-                                                                            Data.PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                                                            Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (frs.EOF)
                     return false;
@@ -2370,7 +2370,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                         int lUserDataViewID = DataTypeFunctions.glCInt(asDataSource[1]);
                         FastRecordset fRs = Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "DataViewName", "tsUserDataViewTables",
-                            "UserDataViewID=" + lUserDataViewID.ToString(), "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceSys);
+                            "UserDataViewID=" + lUserDataViewID.ToString(), "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (fRs.EOF)
                             return false;
 
@@ -2379,7 +2379,7 @@ namespace dorrador.FrontendSystem.AspReports
                             var oFields = DataViewTools.gcolGetUserDataViewFields(oClientInfo, lUserDataViewID, fRs[0].sValue, "*");
                             if (oFields != null)
                             {
-                                var sDataViewDesc = Data.DataMethods.gsGetDBValue(oClientInfo, "DataViewDesc", "tsDataViewTables", "DataViewName=" + fRs[0].sValue.gs2Sql(), "", Data.PublicEnums.wfEnumDataSources.wfDataSourceSys);
+                                var sDataViewDesc = Data.DataMethods.gsGetDBValue(oClientInfo, "DataViewDesc", "tsDataViewTables", "DataViewName=" + fRs[0].sValue.gs2Sql(), "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                                 foreach (DynamicObject oField in oFields)
                                 {
                                     sIDs += ";" + fRs[0].sValue + "_" + oField.get_sProp("FieldName", "");
@@ -2398,7 +2398,7 @@ namespace dorrador.FrontendSystem.AspReports
                         string sGRPText = Dictionary.gsTranslate(oClientInfo, "Gruppe") + ": ";
 
                         if (string.IsNullOrEmpty(sReport) || !Data.DataMethods.gbDBExistsPQ(oClientInfo, "*", "tsReportingPage",
-                            "", oParams, Data.PublicEnums.wfEnumDataSources.wfDataSourceSys))
+                            "", oParams, Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                         {
                             sIDs = ";" + sSourceName;
                             sDescs = ";" + sSourceName;
@@ -2407,11 +2407,11 @@ namespace dorrador.FrontendSystem.AspReports
 
                         //Prüfen ob Standard Report
                         if (Data.DataMethods.gbDBExists(oClientInfo, "*", "tsReportingPageStd",
-                            "ReportingName=" + sReport.gs2Sql(), Data.PublicEnums.wfEnumDataSources.wfDataSourceSys))
+                            "ReportingName=" + sReport.gs2Sql(), Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                         {
 
                             FastRecordset oRsClause = Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "FieldList,Headers", "tsReportingPageStd",
-                                "ReportingName=" + sReport.gs2Sql(), "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceSys);
+                                "ReportingName=" + sReport.gs2Sql(), "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                             if (!oRsClause.EOF)
                             {
@@ -2519,7 +2519,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                         var rsCustomFields = Data.DataMethods.grsGetDBRecordset(oClientInfo, "FieldName, FieldDesc, Edition, PartnerID, ModuleID", "tdSmartReportCustomFields",
                             "DataSourceType=3 AND DataSource="
-                            + sSQLDataSource.gs2Sql(), "", "FieldDesc", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                            + sSQLDataSource.gs2Sql(), "", "FieldDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         while (!rsCustomFields.EOF)
                         {
@@ -2555,7 +2555,7 @@ namespace dorrador.FrontendSystem.AspReports
             {
                 FastRecordset oRs = Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "FieldList,DefaultClause,TableNames,OrderFieldControl,Grouping,SettingClause,GroupByClause",
                        "tsReportingPageStd", "ReportingName=" + sReportName.gs2Sql(),
-                                     "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceSys);
+                                     "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 Recordset oRsGetStdReport = null;
                 string sFieldList;
@@ -2785,7 +2785,7 @@ namespace dorrador.FrontendSystem.AspReports
                 FastRecordset oFRs = Data.DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, 
                         "SQLFields,SQLTables,SQLClause,SQLOrderBy,SQLGroupBy,SQLEntityPermissions", 
                         "tdSmartReportSQLDataSource", 
-                        "SourceName=@SourceName", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceSys);
+                        "SourceName=@SourceName", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (oFRs.EOF)
                     return sSQLQuery;
@@ -2793,7 +2793,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                 Recordset oRsParams = Data.DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*",
                                                     "tdSmartReportSQLDataSourceParams",
-                                                    "SourceName=@SourceName", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceSys);
+                                                    "SourceName=@SourceName", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
 
@@ -2885,7 +2885,7 @@ namespace dorrador.FrontendSystem.AspReports
                             // -- Wenn der Haupttable-Name vor der Berecihtigung ergänzt werden maß, wird das jetzt durchgeführt:
                             if (!string.IsNullOrEmpty(sTableAlias))
                             {
-                                var sTable = Data.DataMethods.gsGetDBValuePQ(oClientInfo, "DBTableName", "tsEntities", "EntityName=@EntityName", new QueryParams("EntityName", sEtityName), "", PublicEnums.wfEnumDataSources.wfDataSourceSys);
+                                var sTable = Data.DataMethods.gsGetDBValuePQ(oClientInfo, "DBTableName", "tsEntities", "EntityName=@EntityName", new QueryParams("EntityName", sEtityName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                                 sTable+=".";
 
                                 if (!sTableAlias.EndsWith("."))
@@ -2984,7 +2984,7 @@ namespace dorrador.FrontendSystem.AspReports
                 var oRsEntity = Data.DataMethods.grsGetDBRecordsetGlobalCache(oClientInfo, "EntityID,ItemDescription,DBIndexField,DBTableName",
                                                 "tsEntities",
                                                 "EntityName = " + sEntityName.gs2Sql(), "", "",
-                                                PublicEnums.wfEnumDataSources.wfDataSourceSys);
+                                                PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 int lEntityID = oRsEntity.get_Item("EntityID").lValue;
                 if (lEntityID == 0)
@@ -3000,7 +3000,7 @@ namespace dorrador.FrontendSystem.AspReports
                                                                 "tdAttributes INNER JOIN tdAttributeTargets ON tdAttributeTargets.AttributeName " +
                                                                 "= tdAttributes.AttributeName " +
                                                                 "AND tdAttributeTargets.AttributeEntity = " + lEntityID.ToString(), "",
-                                                                "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                                                "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (oAttributes.EOF)
                     return false;
@@ -3041,7 +3041,7 @@ namespace dorrador.FrontendSystem.AspReports
             {
                 Recordset rsParams = Data.DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*", "tdSmartReportSQLDataSourceParams",
                     "SourceName=@SourceName", new QueryParams("SourceName", sSourceName),
-                    "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceSys);
+                    "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (rsParams.EOF)
                     return string.Empty;
@@ -3051,7 +3051,7 @@ namespace dorrador.FrontendSystem.AspReports
                 if (!string.IsNullOrEmpty(sEntityName))
                     sEntityParamName = Data.DataMethods.gsGetDBValueGlobalCachePQ(oClientInfo, "DBIndexField",
                         "tsEntities", "EntityName=@EntityName", new QueryParams("EntityName", sEntityName), "",
-                        PublicEnums.wfEnumDataSources.wfDataSourceSys);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 string sParamName;
                 var oBuffer = new FastString();
@@ -3165,20 +3165,20 @@ namespace dorrador.FrontendSystem.AspReports
             public static bool gbIsStandardReport(Sys.Data.ClientInfo oClientInfo, int lReportID)
             {
                 return Data.DataMethods.gbDBExistsPQ(oClientInfo, "ReportID", "tdStandardSmartReports", "ReportID=@ReportID",
-                                                    new QueryParams("ReportID", lReportID), PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                                                    new QueryParams("ReportID", lReportID), PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             public static bool gbIsReportPublic(ClientInfo oClientInfo, int lReportID)
             {
                 return  (Data.DataMethods.gsGetDBValuePQ(oClientInfo, "Owner", "tdSMartReports", "ReportID=@ReportID",
-                                                    new QueryParams("ReportID", lReportID), "", PublicEnums.wfEnumDataSources.wfDataSourceDB) == "*");
+                                                    new QueryParams("ReportID", lReportID), "", PublicEnums.wfEnumDataSources.wfDataSourceData) == "*");
             }
 
             public static bool gbIsReportOwner(Sys.Data.ClientInfo oClientInfo, int lReportID, string sUser = "")
             {
                 QueryParams oParams = new QueryParams("ReportID", lReportID);
 
-                var sUserValue = Data.DataMethods.gsGetDBValuePQ(oClientInfo, "Owner", "tdSMartReports", "ReportID=@ReportID", oParams, "", PublicEnums.wfEnumDataSources.wfDataSourceDB);
+                var sUserValue = Data.DataMethods.gsGetDBValuePQ(oClientInfo, "Owner", "tdSMartReports", "ReportID=@ReportID", oParams, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (!string.IsNullOrEmpty(sUser))
                     return sUserValue == sUser;

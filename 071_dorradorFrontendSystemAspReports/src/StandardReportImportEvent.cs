@@ -21,10 +21,10 @@ namespace dorrador.FrontendSystem.AspReports
         public void OnBefore(ClientInfo oClientInfo, string sPublisher, string sEventName, string sParams, ref bool bCancel, ref string sMsg)
         {
             //Create + Open FastRS and load all Standard-Entities in DB
-            FastRecordset frsAll = DataMethods.gfrsGetFastRecordset(oClientInfo, "ReportName,VersionNumber,TemplatePath,AppCallEntityName,AppCallContextMenu,AppCallDataMenu,AppCallInfoMenu", "tsStandardSmartReports", "", "", "", PublicEnums.wfEnumDataSources.wfDBSystem);
+            FastRecordset frsAll = DataMethods.gfrsGetFastRecordset(oClientInfo, "ReportName,VersionNumber,TemplatePath,AppCallEntityName,AppCallContextMenu,AppCallDataMenu,AppCallInfoMenu", "tsStandardSmartReports", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             
             //Create + Open FastRS for already set Smart-ReportTemplates
-            FastRecordset frsCust = DataMethods.gfrsGetFastRecordset(oClientInfo, "ReportName,VersionNumber,ReportID", "tdStandardSmartReports", "", "", "", PublicEnums.wfEnumDataSources.wfDBClient);
+            FastRecordset frsCust = DataMethods.gfrsGetFastRecordset(oClientInfo, "ReportName,VersionNumber,ReportID", "tdStandardSmartReports", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             //Loop for all alle Standard-Entities - Check if this Standard-Entity is already in the DB + Version Check:
             while (!frsAll.EOF)
@@ -42,7 +42,7 @@ namespace dorrador.FrontendSystem.AspReports
                         {
                             // A version that is new enough still only counts if its report row
                             // exists; otherwise the template is imported again.
-                            if (DataMethods.gbDBExists(oClientInfo, "ReportID", "tdSmartReports", "ReportID=" + frsCust[2].lValue.ToString(), PublicEnums.wfEnumDataSources.wfDBClient))
+                            if (DataMethods.gbDBExists(oClientInfo, "ReportID", "tdSmartReports", "ReportID=" + frsCust[2].lValue.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                                 bStayInTenant = true;
                         }
                         else

@@ -156,7 +156,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 															"OrderSum",
 															"tdSalesOrders",
 															"OrderID=" + oOrder.oMember.lProp("ReferenceOrderID").ToString(), 0,
-															PublicEnums.wfEnumDataSources.DataSource_MainDB);
+															PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 										if (cAmount > 0)
 										{
@@ -168,7 +168,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 
 								int lCurrDecimals = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies",
 											  "CurrUnit=" + DataTools.gsStr2Sql(oOrder.oMember.sProp("CurrUnit", "")),
-											  2, PublicEnums.wfEnumDataSources.DataSource_MainDB);
+											  2, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 								if (oOrderPos.oMember.lProp("PriceDecimals", 0) == -1)
 									oOrderPos.oMember.set_Prop("Price", oOrderPos.oMember.cProp("Price", 0.0m).gcRound(lCurrDecimals, DataTypeFunctions.wfEnumRoundMode.RoundMode_Up));
@@ -256,7 +256,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 				string sWhere = "CreateInDialog<>0 And MenuPosition>-1";
 				sWhere = sWhere.gsClauseAnd(EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "SalesOrderTypes", ""));
 
-				oRs = DataMethods.grsGetDBRecordset(oClientInfo, "OrderType,TypeDesc,MenuPosition,Edition", "tdSalesOrderTypes", sWhere, "", "MenuPosition", PublicEnums.wfEnumDataSources.DataSource_MainDB);
+				oRs = DataMethods.grsGetDBRecordset(oClientInfo, "OrderType,TypeDesc,MenuPosition,Edition", "tdSalesOrderTypes", sWhere, "", "MenuPosition", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				while (oRs.EOF == false)
 				{
@@ -361,7 +361,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 
 			if (lDBCount == 1)
 			{
-				lCustomerID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" + lAddressID.ToString() + " And InActive=0", 0, PublicEnums.wfEnumDataSources.DataSource_MainDB);
+				lCustomerID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" + lAddressID.ToString() + " And InActive=0", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (lCustomerID != 0)
 					return true;
 			}
@@ -373,7 +373,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 			//Aufträge für andere Adressinhalte (z.B. Interessenten)
 			sClause = "AddressID=" + lAddressID.ToString();
 			bool bOfferOnly = DataMethods.glGetDBValue(oClientInfo, "IsOffer", "tdSalesOrderTypes", "OrderType=" + lOrderType.ToString(),
-				 0, PublicEnums.wfEnumDataSources.DataSource_MainDB) != 0;
+				 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
 
 			if (bOfferOnly == true)
 			{
@@ -382,7 +382,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 				if (lDBCount == 1)
 				{
 					lProspectID = DataMethods.glGetDBValue(oClientInfo, "ProspectID", "tdProspects", sClause, 0,
-																 PublicEnums.wfEnumDataSources.DataSource_MainDB);
+																 PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (lProspectID != 0)
 						return true;
 				}

@@ -83,7 +83,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 							sDiscount = dorrador.Sys.Data.Extensions.gs2Sql(DataTypeFunctions.gcCCur(sDiscount));
 						// An existence check decides between update and insert, so there is one
 						// row per customer and product group.
-						if (DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdProductGroupCustomers", "CustomerID=" + lCustomerID + " AND ProductGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sName), PublicEnums.wfEnumDataSources.dsClientSrvStructure))
+						if (DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdProductGroupCustomers", "CustomerID=" + lCustomerID + " AND ProductGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sName), PublicEnums.wfEnumDataSources.wfDataSourceData))
 						{
 							DataMethods2.glDBUpdate(oClientInfo, "tdProductGroupCustomers", "Discount=" + sDiscount + ", PriceListID=" + lPriceListID, "CustomerID=" + lCustomerID + " AND ProductGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sName));
 						}

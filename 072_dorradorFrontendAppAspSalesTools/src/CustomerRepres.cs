@@ -82,7 +82,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 							sName = "*";
 						// The insert is skipped when the same assignment already exists, which
 						// prevents duplicate rows.
-						if (!DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomerRepresentatives", "CustomerID=" + lCustomerID + " AND ProductGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sName) + " AND RepresentativeID=" + lRepresentativeID, PublicEnums.wfEnumDataSources.dsClientSrvStructure))
+						if (!DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomerRepresentatives", "CustomerID=" + lCustomerID + " AND ProductGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sName) + " AND RepresentativeID=" + lRepresentativeID, PublicEnums.wfEnumDataSources.wfDataSourceData))
 						{
 							sqlStr = "INSERT INTO tdCustomerRepresentatives(CustomerID,ProductGroup,RepresentativeID) " + "VALUES(" + lCustomerID + "," + dorrador.Sys.Data.Extensions.gs2Sql(sName) + "," + lRepresentativeID + ")";
 							DataMethods2.glDBExecute(oClientInfo, sqlStr);

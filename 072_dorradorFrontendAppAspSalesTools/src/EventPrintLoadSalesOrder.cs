@@ -31,7 +31,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 
 			if (DataMethods.glGetDBValue(oClientInfo, "Fincancials", "tdSalesOrderTypes",
 				"OrderType=" + oSalesOrder.oMember.lProp("OrderType", 0).ToString(), 0,
-				PublicEnums.wfEnumDataSources.DataSource_MainDB) != -4)
+				PublicEnums.wfEnumDataSources.wfDataSourceData) != -4)
 				// Anzahlungsrechnung
 				return;
 
@@ -98,10 +98,10 @@ namespace dorrador.FrontendApp.AspSalesTools
 					sFullTextPos = StringFunctions.Replace(sFullTextPos, "$4", Currencies.gsGetCurrSign(oClientInfo, oSalesOrder.oMember.sProp("CurrUnit", "")), true);
 					sFullTextPos = StringFunctions.Replace(sFullTextPos, "$5", Tax.gcGetTaxRate2(oClientInfo, lTaxKey).gsCStr(), true);
 
-					sPrePayNumber = DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + oOrderPos.oMember.lProp("PrePaymentOPId", 0).ToString(), "", PublicEnums.wfEnumDataSources.DataSource_MainDB);
+					sPrePayNumber = DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + oOrderPos.oMember.lProp("PrePaymentOPId", 0).ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					sFullTextPos = StringFunctions.Replace(sFullTextPos, "$6", sPrePayNumber, true);
 
-					dtPrePayDate = DataMethods.gdtGetDBValue(oClientInfo, "InitialDate", "tdOpenItemsDebtMain", "OpenItemID=" + oOrderPos.oMember.lProp("PrePaymentOPId", 0).ToString(), new DateTime(0), PublicEnums.wfEnumDataSources.DataSource_MainDB);
+					dtPrePayDate = DataMethods.gdtGetDBValue(oClientInfo, "InitialDate", "tdOpenItemsDebtMain", "OpenItemID=" + oOrderPos.oMember.lProp("PrePaymentOPId", 0).ToString(), new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
 					sFullTextPos = StringFunctions.Replace(sFullTextPos, "$7", dtPrePayDate.ToShortDateString(), true);
 
 					cAmountGrossSum += cAmountGross;

@@ -73,7 +73,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                 // The product currently stored under this row's PriceID is looked up so a product
                 // swapped on an existing row can be told apart from a new one.
                 if (lPriceID != 0)
-                    lPriceListProdID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdPriceListProducts", "PriceID=" + lPriceID, 0, PublicEnums.wfEnumDataSources.wfAllConnected);
+                    lPriceListProdID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdPriceListProducts", "PriceID=" + lPriceID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lProdID != 0)
                 {

@@ -40,7 +40,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 
             if (lProductState != 0)
                 lProductStateWarningAvailable = DataMethods.glGetDBValue(oClientInfo, "WarningAvailableStock", "tdProductStates",
-                                       "StateID=" + lProductState, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                       "StateID=" + lProductState, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // The product state can override the general setting: 1 forces the availability
             // warning on, 2 turns it off, and any other value keeps the setting.
@@ -71,13 +71,13 @@ namespace dorrador.FrontendApp.AspSalesTools
                 return "";
 
             lStateOutput = DataMethods.glGetDBValue(oClientInfo, "StateOutput", "tdSalesOrderTypes",
-                                    "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                    "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (bStock)
             {
                 // The stock-level warning applies only to order types whose WarehouseStock is −1.
                 if (DataMethods.glGetDBValue(oClientInfo, "WarehouseStock", "tdSalesOrderTypes",
-                                        "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), 0, PublicEnums.wfEnumDataSources.mfDataBaseSource) != -1)
+                                        "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != -1)
                     bStock = false;
             }
 
@@ -107,7 +107,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                 cQuantity = cQuantity * oSalesPos.oMember.get_cProp("UnitConversion");
 
             rsProduct = DataMethods.grsGetDBRecordset(oClientInfo, "BaseUnit, BaseDecimals, Stock, StockNotification, ProductType", "tdProducts",
-                                        "ProductID=" + oSalesPos.oMember.get_lProp("ProductID"), "", "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                        "ProductID=" + oSalesPos.oMember.get_lProp("ProductID"), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // An unknown product yields no notification.
             if (rsProduct.EOF)
@@ -116,7 +116,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                 return "";
             }
 
-            if (DataMethods.glGetDBValue(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + (rsProduct.get_Fields("ProductType").lValue), 0, PublicEnums.wfEnumDataSources.mfDataBaseSource) != 0)
+            if (DataMethods.glGetDBValue(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + (rsProduct.get_Fields("ProductType").lValue), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0)
             {
 
                 //Bestand holen
@@ -143,7 +143,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                 cCurrAvail += 0;
 
                 decimal cStockNotification = DataMethods.gcGetDBValue(oClientInfo, "StockNotification", "tdProductStockNotifications",
-                        "ProductID=" + oSalesPos.oMember.get_lProp("ProductID") + " And VariantID=0 And DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                        "ProductID=" + oSalesPos.oMember.get_lProp("ProductID") + " And VariantID=0 And DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // A notification level set for the user's division takes precedence. 0 falls back
                 // to the product's own level.
@@ -258,7 +258,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                 if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "OrderPrint_NoValutaDate"))
                     bNoValutaDate = true;
                 else
-                    bNoValutaDate = DataMethods.gbGetDBValue(oClientInfo, "NoValutaDatePrint", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), false, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                    bNoValutaDate = DataMethods.gbGetDBValue(oClientInfo, "NoValutaDatePrint", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 sSepaMandat = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Sales_PaymentFirstNullText");
                 if (sSepaMandat.bIsNotNullOrEmpty())
@@ -269,9 +269,9 @@ namespace dorrador.FrontendApp.AspSalesTools
                     sCollectionType = oOrderPayment.oMember.get_sProp("CollectionType");
                     if (sCollectionType.bIsNotNullOrEmpty())
                     {
-                        bCashDiscountPrint = DataMethods.glGetDBValue(oClientInfo, "PrintCashDiscount", "tdCollectionTypes", "CollectionTypeID=" + sCollectionType.gs2Sql(), 0, PublicEnums.wfEnumDataSources.mfDataBaseSource) != 0;
-                        sCollectionTypeName = DataMethods.gsGetDBValue(oClientInfo, "CollectionTypeDesc", "tdCollectionTypes", "CollectionTypeID=" + sCollectionType.gs2Sql(), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
-                        bStopPrintText = DataMethods.gbGetDBValue(oClientInfo, "StopPrintText", "tdCollectionTypes", "CollectionTypeID=" + sCollectionType.gs2Sql(), false, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                        bCashDiscountPrint = DataMethods.glGetDBValue(oClientInfo, "PrintCashDiscount", "tdCollectionTypes", "CollectionTypeID=" + sCollectionType.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
+                        sCollectionTypeName = DataMethods.gsGetDBValue(oClientInfo, "CollectionTypeDesc", "tdCollectionTypes", "CollectionTypeID=" + sCollectionType.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        bStopPrintText = DataMethods.gbGetDBValue(oClientInfo, "StopPrintText", "tdCollectionTypes", "CollectionTypeID=" + sCollectionType.gs2Sql(), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
 
                     if (oSalesOrder.Payments.lCount() > 1)
@@ -323,7 +323,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                             sNoBreakOpen = "&nbsp;";
 
                         sWkz = oSalesOrder.oMember.get_sProp("CurrUnit");
-                        sSign = DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + (sWkz.gs2Sql()), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                        sSign = DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + (sWkz.gs2Sql()), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         cPaymentSum = oOrderPayment.oMember.get_cProp("PaymentSum");
                         oText.bAppend(sNoBreakOpen + Currencies.gsCurrFormat(oClientInfo, cPaymentSum, sWkz) + "&nbsp;" + sSign);
                     }
@@ -390,9 +390,9 @@ namespace dorrador.FrontendApp.AspSalesTools
                         cOrderSumGross = oSalesOrder.oMember.get_cProp("OrderSumGross");
                         cOrderSumCashDiscountable = oSalesOrder.oMember.get_cProp("OrderSumCashDiscountable");
                         sWkz = oSalesOrder.oMember.get_sProp("CurrUnit");
-                        sSign = DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + (sWkz.gs2Sql()), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                        sSign = DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + (sWkz.gs2Sql()), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-                        bShowUntilDate = DataMethods.glGetDBValue(oClientInfo, "Fincancials", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), 0, PublicEnums.wfEnumDataSources.mfDataBaseSource) < 0;
+                        bShowUntilDate = DataMethods.glGetDBValue(oClientInfo, "Fincancials", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) < 0;
 
                         lCashDiscountDuration = 0;
                         bCashDiscountPayment = false;
@@ -782,7 +782,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                     if (oSalesOrderPosComb.oMember.get_lProp("HideCombinationPart") == 0)
                     {
                         sChildProductNo = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" +
-                                    (oSalesOrderPosComb.oMember.get_lProp("ProductID")), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                    (oSalesOrderPosComb.oMember.get_lProp("ProductID")), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         sbHTML.bAppend("<TR>");
 
                         if (oSalesOrderPosComb.oMember.get_sProp("ReplaceColumn1").bIsNotNullOrEmpty())
@@ -898,12 +898,12 @@ namespace dorrador.FrontendApp.AspSalesTools
                 {
                     sCustVariant = DataMethods.gsGetDBValue(oClientInfo, "CustomerVariantDesc", "tdProductCustomerVariants",
                                     "ProductID=" + oSalesPos.oMember.get_lProp("ProductID") + " AND VariantID=" + oVariant.oMember.get_lProp("VariantID") +
-                                    " AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                    " AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (sCustVariant.bIsNullOrEmpty())
                     {
                         sCustVariant = DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants",
-                                    "ProductID=" + oSalesPos.oMember.get_lProp("ProductID") + " AND VariantID=" + oVariant.oMember.get_lProp("VariantID"), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                    "ProductID=" + oSalesPos.oMember.get_lProp("ProductID") + " AND VariantID=" + oVariant.oMember.get_lProp("VariantID"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         sCustVariant = Dictionary.gsTranslateUserLanguage(oClientInfo, sCustVariant, oSalesOrder.oMember.get_sProp("Language"), "Variants");
                     }
                     // Sorting by description needs distinct descriptions within the position,
@@ -987,13 +987,13 @@ namespace dorrador.FrontendApp.AspSalesTools
 
                     sCustVariant = "";
                     sCustVariant = DataMethods.gsGetDBValue(oClientInfo, "CustomerVariantDesc", "tdProductCustomerVariants",
-                                    "ProductID=" + lProductID + " AND VariantID=" + lVariantID + " AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                    "ProductID=" + lProductID + " AND VariantID=" + lVariantID + " AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // A sub-variant without its own customer description borrows the main
                     // variant's description, with its batch values appended.
                     if (sCustVariant.bIsNullOrEmpty() && (lMainVariantID != lVariantID))
                     {
                         sCustVariant = DataMethods.gsGetDBValue(oClientInfo, "CustomerVariantDesc", "tdProductCustomerVariants",
-                                        "ProductID=" + lProductID + " AND VariantID=" + lMainVariantID + " AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                        "ProductID=" + lProductID + " AND VariantID=" + lMainVariantID + " AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (sCustVariant.bIsNotNullOrEmpty())
                         {
                             rs = DataMethods.grsGetDBRecordset(oClientInfo, "d.DimensionID, ISNULL(ISNULL(c.ChargeDescription,c.ChargeName),c.ChargeNumber) AS Charge",
@@ -1027,7 +1027,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                         else
                         {
                             sCustVariant = DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants",
-                                            "ProductID=" + lProductID + " AND VariantID=" + lVariantID, "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                            "ProductID=" + lProductID + " AND VariantID=" + lVariantID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             sCustVariant = Dictionary.gsTranslateUserLanguage(oClientInfo, sCustVariant, sLanguage, "Variants");
                         }
                     }
@@ -1049,10 +1049,10 @@ namespace dorrador.FrontendApp.AspSalesTools
                     }
                     string sCustomerPurchaseNumber;
                     sCustomerPurchaseNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerPurchaseNumber", "tdProductCustomerVariants",
-                                    "ProductID=" + lProductID + " AND VariantID=" + lVariantID + " AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                    "ProductID=" + lProductID + " AND VariantID=" + lVariantID + " AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sCustomerPurchaseNumber.bIsNullOrEmpty())
                         sCustomerPurchaseNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerPurchaseNumber", "tdProductCustomerVariants",
-                                        "ProductID=" + lProductID + " AND VariantID=" + lMainVariantID + " AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                        "ProductID=" + lProductID + " AND VariantID=" + lMainVariantID + " AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sCustomerPurchaseNumber.bIsNotNullOrEmpty())
                     {
                         string sLabel = GeneralProperties.gsGetGeneralProperty(oClientInfo, "SalesPrint_CustomerPurchaseNumberText");
@@ -1198,7 +1198,7 @@ namespace dorrador.FrontendApp.AspSalesTools
             // appear as one row.
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sSelect, sFrom,
                 "sopv.OrderPosID=" + lOrderPosID, "pv.MainVariantID, pv2.VariantDesc, sop.Unit, sop.QuantityDecimals",
-                "pv2.VariantDesc", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                "pv2.VariantDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (rs.EOF)
             {
                 return "";
@@ -1246,7 +1246,7 @@ namespace dorrador.FrontendApp.AspSalesTools
             if (lFormulaID == 0)
                 return "";
             sText = DataMethods.gsGetDBValue(oClientInfo, "FormulaText", "tdQuantityFormulas",
-                            "FormulaID=" + lFormulaID, "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                            "FormulaID=" + lFormulaID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             sLanguage = oOrder.oMember.get_sProp("Language");
 
             // Parameternamen holen
@@ -1271,7 +1271,7 @@ namespace dorrador.FrontendApp.AspSalesTools
             {
                 cUnitConversion = 0;
                 sUnit = DataMethods.gsGetDBValue(oClientInfo, "ProductUnit", "tdQuantityFormulas",
-                        "FormulaID=" + lFormulaID, "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                        "FormulaID=" + lFormulaID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (sUnit.bIsNullOrEmpty())
                 {
@@ -1281,7 +1281,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                 {
                     lProdID = oPos.oMember.get_lProp("ProductID");
                     cUnitConversion = DataMethods.gcGetDBValue(oClientInfo, "UnitConversion",
-                                    "tdProductUnits", "ProductID=" + lProdID + " AND Unit=" + sUnit.gs2Sql(), 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                    "tdProductUnits", "ProductID=" + lProdID + " AND Unit=" + sUnit.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 // When the formula names its own unit, that unit's conversion is used. Otherwise
                 // the position's conversion is used.
@@ -1417,13 +1417,13 @@ namespace dorrador.FrontendApp.AspSalesTools
             sResult = "OK$;$&nbsp;$;$&nbsp;";
 
             lProductType = DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts",
-                                    "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                    "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             bIsStock = (DataMethods.glGetDBValue(oClientInfo, "IsStock", "tdProductTypes",
-                                    "ProductTypeID=" + lProductType, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource) != 0);
+                                    "ProductTypeID=" + lProductType, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0);
 
             bIsCombination = (DataMethods.glGetDBValue(oClientInfo, "IsCombination", "tdProductTypes",
-                                    "ProductTypeID=" + lProductType, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource) != 0);
+                                    "ProductTypeID=" + lProductType, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0);
 
             // Bestand/Kombination
             if (bIsCombination)
@@ -1460,15 +1460,15 @@ namespace dorrador.FrontendApp.AspSalesTools
 				else if (Editions.gbCheckDBEditions(oClientInfo, "WWS,KFM2"))
                     cStock = DataMethods.gcGetDBValue(oClientInfo, "Stock", "tdProductStockInfo WITH (NOLOCK)",
                                             "DivisionNr=" + lFilterDivision +
-                                            " AND ProductID=" + lProductID + " AND VariantID=" + lVariantID, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                            " AND ProductID=" + lProductID + " AND VariantID=" + lVariantID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 else
                     cStock = DataMethods.gcGetDBValue(oClientInfo, "Stock", "tdProducts",
-                                            "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                            "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // WWS ist im gegensatz zu KFM2 noch nicht von der Bestandsberechnung durch das Rechnungswesen umgestellt,
                 // deswegen hier kein Vorraussetzung auf die Version 2.
                 if (Editions.gbCheckDBEditions(oClientInfo, "FIL") && !Editions.gbCheckDBEditions(oClientInfo, "WWS"))
                     cDispo = DataMethods.gcGetDBValue(oClientInfo, "ERPAvailability", "tdProducts",
-                                                "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                                "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 else
                 {
                     sCond = "ProductID=" + lProductID;
@@ -1543,7 +1543,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                         sCond = sCond.gsClauseAnd("Quantity>0");
 
                     cDispo = DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductPlanning WITH (NOLOCK)",
-                                            sCond, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                            sCond, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     // Without an extra clause, cDispo2 equals cDispo. With one, it is a second sum
                     // under the extra condition.
@@ -1554,7 +1554,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                     else
                     {
                         cDispo2 = DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductPlanning WITH (NOLOCK)",
-                                            sCond.gsClauseAnd(sAdditionalPlanningClause), 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                            sCond.gsClauseAnd(sAdditionalPlanningClause), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     
                 }
@@ -1722,9 +1722,9 @@ namespace dorrador.FrontendApp.AspSalesTools
 				if (cReqQty > 0)
 				{
 					int lProdType =DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts",
-											"ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+											"ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					bool bCombination =(DataMethods.glGetDBValue(oClientInfo, "IsCombination", "tdProductTypes",
-											"ProductTypeID="+lProdType, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource) != 0);
+											"ProductTypeID="+lProdType, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0);
 					
                     
 					// Parts that are themselves combinations are skipped here by setting their
@@ -1890,7 +1890,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                 if (oSalesOrderPosComb.oMember.get_lProp("HideCombinationPart") == 0)
                 {
                     sChildProductNo = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" +
-                                (oSalesOrderPosComb.oMember.get_lProp("ProductID")), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                (oSalesOrderPosComb.oMember.get_lProp("ProductID")), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     sb.bAppend("<TR>");
 
                     if (oSalesOrderPosComb.oMember.get_sProp("ReplaceColumn1").bIsNotNullOrEmpty())
@@ -1987,12 +1987,12 @@ namespace dorrador.FrontendApp.AspSalesTools
                 {
                     sCustVariant = DataMethods.gsGetDBValue(oClientInfo, "CustomerVariantDesc", "tdProductCustomerVariants",
                                     "ProductID=" + oComb.oMember.get_lProp("ProductID") + " AND VariantID=" + oVariant.oMember.get_lProp("VariantID") +
-                                    " AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                    " AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (sCustVariant.bIsNullOrEmpty())
                     {
                         sCustVariant = DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants",
-                                    "ProductID=" + oComb.oMember.get_lProp("ProductID") + " AND VariantID=" + oVariant.oMember.get_lProp("VariantID"), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                    "ProductID=" + oComb.oMember.get_lProp("ProductID") + " AND VariantID=" + oVariant.oMember.get_lProp("VariantID"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         sCustVariant = Dictionary.gsTranslateUserLanguage(oClientInfo, sCustVariant, oSalesOrder.oMember.get_sProp("Language"), "Variants");
                     }
                     // Sorting by description needs distinct descriptions within the combination
@@ -2058,11 +2058,11 @@ namespace dorrador.FrontendApp.AspSalesTools
 				{
                     sCustVariant = DataMethods.gsGetDBValue(oClientInfo, "CustomerVariantDesc", "tdProductCustomerVariants",
 										"ProductID=" + oComb.oMember.get_lProp("ProductID") + " AND VariantID=" + oVariant.oMember.get_lProp("VariantID") +
-										" AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+										" AND CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (sCustVariant.bIsNullOrEmpty())
                         sCustVariant = DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants",
-                                        "ProductID=" + oComb.oMember.get_lProp("ProductID") + " AND VariantID=" + oVariant.oMember.get_lProp("VariantID"), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                                        "ProductID=" + oComb.oMember.get_lProp("ProductID") + " AND VariantID=" + oVariant.oMember.get_lProp("VariantID"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     string sD = msGetChargeText(oClientInfo, oVariant.oMember.get_lProp("VariantID"), oSalesOrder.oMember.get_sProp("Language"), true);
                     sCustVariant = sD + sCustVariant;
@@ -2182,7 +2182,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                 if (StringFunctions.InStr(-1, sText, "$Name$", false) != 0)
                 {
                     string sTxt = DataMethods.gsGetDBValue(oClientInfo, "DimensionDesc", "tdDimensions",
-                    "DimensionID=" + rs.get_Item(0).lValue, "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+                    "DimensionID=" + rs.get_Item(0).lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     sText = sText.Replace("$Name$", sTxt);
                 }
 
@@ -2356,10 +2356,10 @@ namespace dorrador.FrontendApp.AspSalesTools
 
 			// Prüfen ob es sich um einen Bestanddsartikel handelt
 			int lProductType = DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts",
-											"ProductID=" + lProdID, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+											"ProductID=" + lProdID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			bool bIsStock = DataMethods.gbGetDBValue(oClientInfo, "IsStock", "tdProductTypes",
-				"ProductTypeID=" + lProductType,false, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+				"ProductTypeID=" + lProductType,false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			if (!bIsStock)
 				return "";
@@ -2402,7 +2402,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 			sWhere = sWhere.gsClauseAnd("so.BookingPeriod=" + lPeriod);
 			sWhere = sWhere.gsClauseAnd("so.DivisionNr=" + lDivisionNr);
 			sWhere = sWhere.gsClauseAnd("sot.StateOutput IN (1,3,5,7,-1,-3,-5,-7)");
-			cSum = DataMethods.gcGetDBValue(oClientInfo, sSelect, sFrom, sWhere, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+			cSum = DataMethods.gcGetDBValue(oClientInfo, sSelect, sFrom, sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			return cSum;
 		}
 
@@ -2417,7 +2417,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 				return false;
 
 			bool bActive = DataMethods.gbGetDBValue(oClientInfo, "ReplaceTextPlaceholders", "tdProducts",
-											"ProductID=" + lProdID, false, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+											"ProductID=" + lProdID, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (!bActive)
 				return false;
@@ -2501,7 +2501,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 			DateTime dtDate;
 
 			lOrderType = DataMethods.glGetDBValue(oClientInfo, "Fincancials", "tdSalesOrderTypes",
-				"OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+				"OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// Payment text is printed only for Fincancials values −1, −3 and −4.
 			if ((lOrderType != -1) && (lOrderType != -3) && (lOrderType != -4))
@@ -2509,7 +2509,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 
 			// Überweisung
 			lOrderType = DataMethods.glGetDBValue(oClientInfo, "DirectPayment", "tdSalesOrderTypes",
-				"OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+				"OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (lOrderType == -1)
 				return "";
@@ -2519,13 +2519,13 @@ namespace dorrador.FrontendApp.AspSalesTools
 			{
 				lOrderType = DataMethods.glGetDBValue(oClientInfo, "ct.DirectPayment", "tdPaymentConditions pc " +
 					" INNER JOIN tdCollectionTypes ct ON ct.CollectionTypeID=pc.CollectionType",
-					"pc.ConditionID=" + oSalesOrder.Payments.lDefaultPaymentCondition + " AND ct.DirectPayment=-1", 0, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+					"pc.ConditionID=" + oSalesOrder.Payments.lDefaultPaymentCondition + " AND ct.DirectPayment=-1", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (lOrderType == -1)
 					return "";
 			}
 
 			sText = DataMethods.gsGetDBValue(oClientInfo, "PrintText", "tdPaymentConditions",
-							"ConditionID=" + oPayment.oMember.get_lProp("PaymentCondition"), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+							"ConditionID=" + oPayment.oMember.get_lProp("PaymentCondition"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (sText.bIsNullOrEmpty())
 				return "";
 
@@ -2537,7 +2537,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 
 			sWkz = oSalesOrder.oMember.get_sProp("CurrUnit");
 			sSign = DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies",
-							"CurrUnit=" + (sWkz.gs2Sql()), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+							"CurrUnit=" + (sWkz.gs2Sql()), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			cOrderSumGross = oSalesOrder.oMember.get_cProp("OrderSumGross");
 			cOrderSumCashDiscountable = oSalesOrder.oMember.get_cProp("OrderSumCashDiscountable");
@@ -2646,18 +2646,18 @@ namespace dorrador.FrontendApp.AspSalesTools
 
 			// Mindestbestellmenge prüfen
 			cQtyMin = DataMethods.gcGetDBValue(oClientInfo, "CustSalesMinQuantity", "tdProductCustomers",
-										"ProductID=" + lProdID + " AND CustomerID=" + oOrder.oMember.get_lProp("CustomerID"), decimal.Zero, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+										"ProductID=" + lProdID + " AND CustomerID=" + oOrder.oMember.get_lProp("CustomerID"), decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// A customer-specific minimum takes precedence. 0 falls back to the product's minimum.
 			if (cQtyMin == decimal.Zero)
 				cQtyMin = DataMethods.gcGetDBValue(oClientInfo, "SalesMinQuantity", "tdProducts",
-								"ProductID=" + lProdID, decimal.Zero, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+								"ProductID=" + lProdID, decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (cQtyMin > decimal.Zero)
 			{
 				// Mengeneinheiten der Position und Verkaufsmengeneinheit des Artikels vergleichen
 				sSalesUnit = DataMethods.gsGetDBValue(oClientInfo, "SalesUnit", "tdProducts",
-					"ProductID=" + lProdID, "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+					"ProductID=" + lProdID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				sPosUnit = oPos.oMember.get_sProp("Unit");
 
@@ -2674,7 +2674,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 
 			// Mindestverpackungseinheit prüfen
 			cQtyMin = DataMethods.gcGetDBValue(oClientInfo, "SalesBundleQuantity", "tdProducts",
-										"ProductID=" + lProdID, decimal.Zero, PublicEnums.wfEnumDataSources.mfDataBaseSource);
+										"ProductID=" + lProdID, decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			if (cQtyMin > decimal.Zero)
 			{
@@ -2682,7 +2682,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 
 				// Mengeneinheiten der Position und Verkaufsmengeneinheit des Artikels vergleichen
 				sSalesUnit = DataMethods.gsGetDBValue(oClientInfo, "SalesUnit", "tdProducts",
-					"ProductID=" + lProdID, "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+					"ProductID=" + lProdID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				sPosUnit = oPos.oMember.get_sProp("Unit");
 
@@ -2787,12 +2787,12 @@ namespace dorrador.FrontendApp.AspSalesTools
 			int lOrderType;
 			lOrderType = oSalesOrder.oMember.get_lProp("OrderType");
 			if (!DataMethods.gbGetDBValue(oClientInfo, "CheckCreditLimit", "tdSalesOrderTypes", 
-				"OrderType=" + lOrderType, false, PublicEnums.wfEnumDataSources.mfDataBaseSource))
+				"OrderType=" + lOrderType, false, PublicEnums.wfEnumDataSources.wfDataSourceData))
 				return 0;
 			
 			// Order types with a negative RevenueStat are not checked.
 			if (DataMethods.glGetDBValue(oClientInfo, "RevenueStat", "tdSalesOrderTypes",
-				"OrderType=" + lOrderType, 0, PublicEnums.wfEnumDataSources.mfDataBaseSource) < 0)
+				"OrderType=" + lOrderType, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) < 0)
 				return 0;
 
 			oDyn = new DynamicObject();
@@ -2873,14 +2873,14 @@ namespace dorrador.FrontendApp.AspSalesTools
 			string sWhere;
 			sWhere = "ConditionID=@ConditionID AND LanguageID=@LanguageID AND SalesOrderType=@SalesOrderType";
 			sText = DataMethods.gsGetDBValuePQ(oClientInfo, "CashDiscountPrintText", "tdPaymentConditionPrintTexts",
-					sWhere, oPara, "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+					sWhere, oPara, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (sText.bIsNullOrEmpty())
 			{
 				// If there is no text for the order's type, the text stored for type 0 is used.
 				oPara.AddParam("SalesOrderType", 0);
 				sText = DataMethods.gsGetDBValuePQ(oClientInfo, "CashDiscountPrintText", "tdPaymentConditionPrintTexts",
-						sWhere,oPara, "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+						sWhere,oPara, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			}
 			if (sText.bIsNullOrEmpty())
 				return "";
@@ -2889,7 +2889,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 
 			string sCurr = oSalesOrder.oMember.get_sProp("CurrUnit");
 			string sSign = DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies",
-								"CurrUnit=" + (sCurr.gs2Sql()), "", PublicEnums.wfEnumDataSources.mfDataBaseSource);
+								"CurrUnit=" + (sCurr.gs2Sql()), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			decimal cOrderSum, cOrderSumCash;
 			cOrderSum = oSalesOrder.oMember.get_cProp("OrderSumGross");

@@ -862,7 +862,7 @@ namespace dorrador.FrontendApp.AspScheduler
                                                                                                                     ON res.UserInitials = emp.UserAccount
                                                                                                                 LEFT JOIN tdAddresses adr
                                                                                                                     ON emp.AddressID = adr.AddressID",
-                    "ResourceID = " + lResourceId.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.rs_FastForwardOnlyNoUserRights);
+                    "ResourceID = " + lResourceId.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (!rs.EOF)
                 {
@@ -1162,7 +1162,7 @@ namespace dorrador.FrontendApp.AspScheduler
                                                                                                                     ON res.UserInitials = emp.UserAccount
                                                                                                                 LEFT JOIN tdAddresses adr
                                                                                                                     ON emp.AddressID = adr.AddressID",
-                                            "ResourceID = " + lResourceId.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.rs_FastForwardOnlyNoUserRights);
+                                            "ResourceID = " + lResourceId.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (!rs.EOF)
                 {

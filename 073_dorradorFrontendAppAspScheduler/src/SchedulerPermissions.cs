@@ -317,7 +317,7 @@ namespace dorrador.FrontendApp.AspScheduler
 		const string lField = "ClientValue";
 		const string lTable = "tsClientValues";
 		string lCondition = "ValueName = 'ClientInfoTabletMode' AND ClientID = " + moClientInfo.sClientID.gs2Sql();
-		var hasTabletMode = DataMethods.glGetDBValue(moClientInfo, lField, lTable, lCondition, 0, PublicEnums.wfEnumDataSources.wfSQLFirst);
+		var hasTabletMode = DataMethods.glGetDBValue(moClientInfo, lField, lTable, lCondition, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 		// In tablet mode (-1) a foreign entry can't be deleted while any other resource is
 		// allocated to it.
 		if (hasTabletMode == -1 && oAttendeeResourceIDs.Exists(x => x!= lCurrentUserResourceID)) return false;

@@ -172,7 +172,7 @@ namespace dorrador.FrontendApp.AspScheduler
             // below. Example: "3, 7" becomes "3,7".
             sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt((object) id)));
             List<string> source = ((IEnumerable<string>)sResourceID.Split(',')).ToList<string>();
-      bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.Auto);
+      bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
       StringBuilder stringBuilder1 = new StringBuilder();
       // There are three overlap cases: the allocation starts inside the range, ends inside it, or
       // spans it completely.
@@ -259,7 +259,7 @@ namespace dorrador.FrontendApp.AspScheduler
       if (string.IsNullOrWhiteSpace(sResourceID))
         sResourceID = num1.ToString();
       sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt((object) id)));
-      bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.Auto);
+      bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
       StringBuilder stringBuilder1 = new StringBuilder();
       string str1 = string.Format("AllocTo >= {0} AND AllocFrom <= {1}", (object) sDayStart, (object) sDayEnd);
       if (!flag)
@@ -297,7 +297,7 @@ namespace dorrador.FrontendApp.AspScheduler
             if (string.IsNullOrWhiteSpace(sResourceID))
                 sResourceID = resourceIDCurrentUser.ToString();
             sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt((object) id)));
-            bool isPermanentCrmEvent = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.Auto);
+            bool isPermanentCrmEvent = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             startHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
             endHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
             dt = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, startHour, 0, 0);
@@ -332,7 +332,7 @@ namespace dorrador.FrontendApp.AspScheduler
     {
       DynamicObject result = new DynamicObject();
       QueryParams oParams = new QueryParams("UserName", (object) oClientInfo.oClientProperties.sCurrentUser);
-      Recordset recordset = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "EventName,ShowInCalendar", "tsUserResourceAllocationEvents", "UserType=0 AND UserName=@UserName", oParams, "", "", PublicEnums.wfEnumDataSources.Auto);
+      Recordset recordset = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "EventName,ShowInCalendar", "tsUserResourceAllocationEvents", "UserType=0 AND UserName=@UserName", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
       while (!recordset.EOF)
       {
                 result.set_Prop(recordset[0].sValue, (object)recordset[1].lValue);
@@ -342,7 +342,7 @@ namespace dorrador.FrontendApp.AspScheduler
       // and inverted. An absent preference reads as false and so shows tasks.
       if (!result.bPropExists("Tasks"))
       {
-                result.set_Prop("Tasks", (object)!DataMethods.gbGetDBValue(oClientInfo, "PrefValue", "tsUserPreferences", "Preference='NoTasksInCalendarDay' AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.Auto));
+                result.set_Prop("Tasks", (object)!DataMethods.gbGetDBValue(oClientInfo, "PrefValue", "tsUserPreferences", "Preference='NoTasksInCalendarDay' AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.wfDataSourceData));
       }
       return result;
     }
@@ -1948,7 +1948,7 @@ namespace dorrador.FrontendApp.AspScheduler
             int lVal = recordset["AddressID"].lValue;
             if (lVal > 0)
             {
-                int num4 = DataMethods.glGetDBValue(oClientInfo, "r.DocumentID", "tdDocumentReferences r", "r.IsMainPicture=-1 AND r.ReferenceID=" + lVal.ToString(), 0, PublicEnums.wfEnumDataSources.Auto);
+                int num4 = DataMethods.glGetDBValue(oClientInfo, "r.DocumentID", "tdDocumentReferences r", "r.IsMainPicture=-1 AND r.ReferenceID=" + lVal.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (num4 != 0)
                 {
                     string contentType = "";
@@ -2364,7 +2364,7 @@ namespace dorrador.FrontendApp.AspScheduler
     /// </summary>
     internal static int mlGetResourceIDOfCurrentUser(ClientInfo oClientInfo)
     {
-            return DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "Userinitials=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), 0, PublicEnums.wfEnumDataSources.Auto);
+            return DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "Userinitials=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
     }
 
     /// <summary>
@@ -2375,7 +2375,7 @@ namespace dorrador.FrontendApp.AspScheduler
     {
       List<int> intList1 = new List<int>();
       string sWhere = "Preference LIKE 'calCheckbox_%' AND PrefValue like '-1' AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser);
-      Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "Preference", "tsUserPreferences", sWhere, "", "", PublicEnums.wfEnumDataSources.Auto);
+      Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "Preference", "tsUserPreferences", sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
       while (!recordset.EOF)
       {
         string sValue = recordset["Preference"].sValue;

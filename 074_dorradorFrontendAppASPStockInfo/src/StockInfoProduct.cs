@@ -36,7 +36,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
                         + " Where tdProductDimensions.DimensionID = tdDimensions.DimensionID "
                         + "   AND tdDimensions.DimensionType = tdDimensionTypes.DimensionTypeID "
                         + "   AND ProductID=" + lProductID + "   AND IsSerialNumber=-1)",
-                     "tdProducts inner join tdProducttypes on tdProducts.productType = tdProducttypes.productTypeID", "ProductID=" + lProductID, "", "", PublicEnums.wfEnumDataSources.ecDSClientDatabase);
+                     "tdProducts inner join tdProducttypes on tdProducts.productType = tdProducttypes.productTypeID", "ProductID=" + lProductID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 
 
                 // An unknown ProductID yields an empty answer, not an empty Values element, so
@@ -50,7 +50,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
                 rsStockInfo = DataMethods.grsGetDBRecordset(oClientInfo, "MainWarehouse, DivisionNr", 
                       "tdProductStockInfo", "ProductID=" + lProductID + " AND not MainWarehouse is null "
                     + " AND (DivisionNr=0 or DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr + ") AND VariantID=0"
-                    , "", "DivisionNr", PublicEnums.wfEnumDataSources.ecDSClientDatabase);
+                    , "", "DivisionNr", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 //gibt es einen allgemeinen oder einen auf die Abteilung spezifischen Lagerplatz?
                 if (!rsStockInfo.EOF)
                 {

@@ -27,11 +27,11 @@ namespace dorrador.FrontendApp.ASPStockInfo
 				// Division of the session, 0 when the session is not found; compared below with
 				// the user's division.
 				i = DataMethods.glGetDBValue(oClientInfo, "DivisionNR", "tdStockSessions",
-                    "SessionID=" + lSessionID, 0, PublicEnums.wfEnumDataSources.ecDSClientDatabase);
+                    "SessionID=" + lSessionID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
     			
                 //Session-Info lesen
                 oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdStockSessions", 
-                    "SessionID=" + lSessionID, "", "", PublicEnums.wfEnumDataSources.ecDSClientDatabase);
+                    "SessionID=" + lSessionID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 
                 // An unknown SessionID gives an empty answer.
                 if (oRs.EOF) return "";

@@ -54,13 +54,13 @@ namespace dorrador.FrontendApp.ASPStockInfo
                         + " AND EXISTS(SELECT wd.DivisionID FROM tdWarehouseDivisions wd "
                         + " WHERE wd.DivisionID=" + oClientInfo.oClientProperties.lDivisionNr
                         + "   AND (wd.WarehouseID=w.WarehouseID OR wd.WarehouseID=w.MainParentID))", 0,
-                        PublicEnums.wfEnumDataSources.ecDSClientDatabase);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
                 else
                 {
                     //Lagerdaten lesen
                     rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", 
                         "tdWarehouses", "WarehouseID=" + lWarehouseID,
-                        "", "", PublicEnums.wfEnumDataSources.ecDSClientDatabase);
+                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     // An unknown warehouse keeps quantity 0, empty description and parent 0, but
                     // still returns an answer.
@@ -75,14 +75,14 @@ namespace dorrador.FrontendApp.ASPStockInfo
                         //Verfügbarkeit prüfen
                         if (DataMethods.gbDBExists(oClientInfo, "DivisionID", "tdWarehouseDivisions", "DivisionID=" + oClientInfo.oClientProperties.lDivisionNr
                             + "  AND (WarehouseID=" + lWarehouseID + " OR WarehouseID=" + rs["MainParentID"].lValue + ")",
-                            PublicEnums.wfEnumDataSources.ecDSClientDatabase))
+                            PublicEnums.wfEnumDataSources.wfDataSourceData))
 
                             cQuantity = DataMethods.gcGetDBValue(oClientInfo, "SUM(sw.WarehouseQuantity)",
                                 "tdStockMain sm "
                                 + " INNER JOIN tdStockWarehouses sw ON sm.StockMainID=sw.StockMainID ",
                                 "ProductID=" + lProductID
                                 + "   AND sw.WarehouseID=" + lWarehouseID, 0,
-                                PublicEnums.wfEnumDataSources.ecDSClientDatabase);
+                                PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                         
                 }
@@ -103,7 +103,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
 
                     rs = DataMethods.grsGetDBRecordset(oClientInfo, "BaseUnit,BaseDecimals", 
                         "tdProducts", "ProductID=" + lProductID,
-                        "", "", PublicEnums.wfEnumDataSources.ecDSClientDatabase);
+                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     //Produkt gefunden
                     if (!rs.EOF)

@@ -28,7 +28,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
             {
                 Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*",
                     "tdStockSessionPos", "PosID=" + lPosID,
-                    "", "", PublicEnums.wfEnumDataSources.ecDSClientDatabase);
+                    "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // The whole record, including every column, is converted to XML by the shared
                 // helper.

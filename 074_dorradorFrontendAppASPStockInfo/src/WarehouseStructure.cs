@@ -62,7 +62,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
             // Edit mode applies when a start location is given or the main warehouse already has
             // child locations. Only a fresh structure takes the root settings and template.
             if (lWarehouseID != 0) bWarehouse = true;
-            else bWarehouse = DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdWarehouses", "MainParentID=" + lMainWarehouseID + " AND MainParentID<>WarehouseID", PublicEnums.wfEnumDataSources.DB_DATASOURCE);
+            else bWarehouse = DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdWarehouses", "MainParentID=" + lMainWarehouseID + " AND MainParentID<>WarehouseID", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // For a fresh structure the stored dimension names are cleared first, so levels no
             // longer in the XML do not survive.
@@ -95,7 +95,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
                 if (oEntry == null)
                     break;
                 sWhere = "WarehouseID=" + lMainWarehouseID + " AND DimensionID=" + oEntry.lDimensionID;
-                if (DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdWarehouseDimensions", sWhere, PublicEnums.wfEnumDataSources.DB_DATASOURCE))
+                if (DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdWarehouseDimensions", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceData))
                     DataMethods2.glDBUpdate(oClientInfo, "tdWarehouseDimensions", "DimensionDesc=" + DataTools.gsStr2Sql(oEntry.sDimensionDesc) + ",DimensionShortDesc=" + DataTools.gsStr2Sql(oEntry.sDimensionShortDesc), sWhere);
                 else
                     DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWarehouseDimensions(WarehouseID,DimensionID,DimensionDesc,DimensionShortDesc) VALUES(" + lMainWarehouseID + "," + oEntry.lDimensionID + "," + DataTools.gsStr2Sql(oEntry.sDimensionDesc) + "," + DataTools.gsStr2Sql(oEntry.sDimensionShortDesc) + ")");
@@ -111,14 +111,14 @@ namespace dorrador.FrontendApp.ASPStockInfo
                 {
                     // New locations go one level below the start location's own dimension, and
                     // their names are built from its description.
-                    lDimension = DataMethods.glGetDBValue(oClientInfo, "DimensionID", "tdWarehouses", "WarehouseID=" + lWarehouseID, 0, PublicEnums.wfEnumDataSources.DB_DATASOURCE);
-                    sShortDescription = DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lWarehouseID, "", PublicEnums.wfEnumDataSources.DB_DATASOURCE);
+                    lDimension = DataMethods.glGetDBValue(oClientInfo, "DimensionID", "tdWarehouses", "WarehouseID=" + lWarehouseID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    sShortDescription = DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lWarehouseID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     bResult = mbCreateWarehouses(oClientInfo, lDimension + 1, oEntries, sShortDescription, lMainWarehouseID, lWarehouseID, ref sErrMsg, true, sDelimiter);
                 }
                 else
                 { // Wenn ganze Struktur neu angelegt wird, die bestehende jedoch gleich bleiben soll
-                    lDimension = DataMethods.glGetDBValue(oClientInfo, "DimensionID", "tdWarehouses", "WarehouseID=" + lMainWarehouseID, 0, PublicEnums.wfEnumDataSources.DB_DATASOURCE);
-                    sShortDescription = DataMethods.gsGetDBValue(oClientInfo, "ShortDesc", "tdWarehouses", "WarehouseID=" + lMainWarehouseID, "", PublicEnums.wfEnumDataSources.DB_DATASOURCE);
+                    lDimension = DataMethods.glGetDBValue(oClientInfo, "DimensionID", "tdWarehouses", "WarehouseID=" + lMainWarehouseID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    sShortDescription = DataMethods.gsGetDBValue(oClientInfo, "ShortDesc", "tdWarehouses", "WarehouseID=" + lMainWarehouseID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     bResult = mbCreateWarehouses(oClientInfo, lDimension + 1, oEntries, sShortDescription, lMainWarehouseID, lMainWarehouseID, ref sErrMsg, true, sDelimiter);
                 }
                 return bResult;
@@ -136,11 +136,11 @@ namespace dorrador.FrontendApp.ASPStockInfo
                 if (!bWarehouse && lTemplateID != 0)
                     DataMethods2.glDBUpdate(oClientInfo, "tdWarehouses", "TemplateID=" + lTemplateID, "WarehouseID=" + lMainWarehouseID);
 
-                string sRootName = DataMethods.gsGetDBValue(oClientInfo, "ShortDesc", "tdWarehouses", "WarehouseID=" + lMainWarehouseID, "", PublicEnums.wfEnumDataSources.DB_DATASOURCE);
+                string sRootName = DataMethods.gsGetDBValue(oClientInfo, "ShortDesc", "tdWarehouses", "WarehouseID=" + lMainWarehouseID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // Without a short name the root prefix falls back to the first 5 characters of the
                 // description, e.g. "Central Store" gives "Centr".
                 if (sRootName.bIsNullOrEmpty())
-                    sRootName = StringFunctions.Left(DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lMainWarehouseID, "", PublicEnums.wfEnumDataSources.DB_DATASOURCE), 5);
+                    sRootName = StringFunctions.Left(DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lMainWarehouseID, "", PublicEnums.wfEnumDataSources.wfDataSourceData), 5);
 
                 bResult = mbCreateWarehouses(oClientInfo, 1, oEntries, sRootName, lMainWarehouseID, lMainWarehouseID, ref sErrMsg, false, sDelimiter);
                 return bResult;
@@ -162,7 +162,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
             if (!oDoc.loadXML(sXmlProperties)) return false;
             // The condition 1=2 returns no rows. The recordset serves only to check which column
             // names exist in tdWarehouses.
-            Recordset oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWarehouses", "1=2", "", "", PublicEnums.wfEnumDataSources.DB_DATASOURCE);
+            Recordset oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWarehouses", "1=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             oParamsNode = oDoc.selectSingleNode("//Params/DlgParams");
             foreach (XmlNode oNode in oParamsNode.childNodes())
@@ -193,14 +193,14 @@ namespace dorrador.FrontendApp.ASPStockInfo
 
             // The old state must be read before the update, or a change of InActive could not be
             // detected.
-            bOldActive = DataMethods.gbGetDBValue(oClientInfo, "InActive", "tdWarehouses", "WarehouseID=" + lWarehouseID, false, PublicEnums.wfEnumDataSources.DB_DATASOURCE);
+            bOldActive = DataMethods.gbGetDBValue(oClientInfo, "InActive", "tdWarehouses", "WarehouseID=" + lWarehouseID, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             DataMethods2.glDBUpdate(oClientInfo, "tdWarehouses", gsSQL, "WarehouseID=" + lWarehouseID);
 
             // The type is read after the update so that a WarehouseType changed in this call
             // decides the lock.
-            lWarehouseType = (int) DataMethods.glGetDBValue(oClientInfo, "WarehouseType", "tdWarehouses", "WarehouseID=" + lWarehouseID, (object) 0, PublicEnums.wfEnumDataSources.DB_DATASOURCE);
-            sOldMovementExclusion = DataMethods.gsGetDBValue(oClientInfo, "MovementExclusion", "tdWarehouseTypes", "WarehouseTypeID=" + lWarehouseType, "", PublicEnums.wfEnumDataSources.DB_DATASOURCE);
+            lWarehouseType = (int) DataMethods.glGetDBValue(oClientInfo, "WarehouseType", "tdWarehouses", "WarehouseID=" + lWarehouseID, (object) 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            sOldMovementExclusion = DataMethods.gsGetDBValue(oClientInfo, "MovementExclusion", "tdWarehouseTypes", "WarehouseTypeID=" + lWarehouseType, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (sOldMovementExclusion.bIsNotNullOrEmpty())
                 StockLock.glSetLock(oClientInfo, lWarehouseID, "Warehouse", sOldMovementExclusion, lWarehouseID);
             else StockLock.gbResetLock(oClientInfo, lWarehouseID, "Warehouse");
@@ -222,7 +222,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
         {
             // Only direct children are raised for deletion. Deeper levels depend on the
             // EntityDelete handlers.
-            Recordset oRst = DataMethods.grsGetDBRecordset(oClientInfo, "WarehouseID", "tdWarehouses", "ParentID=" + lWarehouseID, "", "", PublicEnums.wfEnumDataSources.DB_DATASOURCE);
+            Recordset oRst = DataMethods.grsGetDBRecordset(oClientInfo, "WarehouseID", "tdWarehouses", "ParentID=" + lWarehouseID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             oClientInfo.oDataConn.gbBeginTrans(oClientInfo);
             while (!oRst.EOF)
             {
@@ -287,7 +287,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
                 sSqlCreate = "INSERT INTO tdWarehouses(WarehouseID,WarehouseDesc,AllowNegative,WarehouseType,CreationDate, CreationUser, ParentID, MainParentID, DimensionID, DimensionNumber,WarehouseDeviceType)VALUES (" + lNextWarehouseID + "," + DataTools.gsStr2Sql(sWarehouseDesc) + ",2," + lWarehouseType + "," + DataTools.gsDateTime2Sql(DateTime.Now) + "," + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) + "," + lWarehouseID + "," + lMainWarehouseID + ",0,0," + lDeviceType + ")";
                 DataMethods2.glDBExecute(oClientInfo, sSqlCreate);
 
-                sMovementExclusion = DataMethods.gsGetDBValue(oClientInfo, "MovementExclusion", "tdWarehouseTypes", "WarehouseTypeID=" + lWarehouseType, "", PublicEnums.wfEnumDataSources.DB_DATASOURCE);
+                sMovementExclusion = DataMethods.gsGetDBValue(oClientInfo, "MovementExclusion", "tdWarehouseTypes", "WarehouseTypeID=" + lWarehouseType, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (sMovementExclusion.bIsNotNullOrEmpty())
                     StockLock.glSetLock(oClientInfo, lNextWarehouseID, "Warehouse", sMovementExclusion, lNextWarehouseID);
                 else StockLock.gbResetLock(oClientInfo, lNextWarehouseID, "Warehouse");
@@ -352,7 +352,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
             {
                 // A location is identified by main warehouse, parent, level and number. A match is
                 // updated in place rather than created again.
-                lWarehouseID = DataMethods.glGetDBValue(oClientInfo, "WarehouseID", "tdWarehouses", "MainParentID=" + lMainWarehouseID + " AND DimensionID=" + lDimension + " AND DimensionNumber=" + lNumber + " AND ParentID=" + lParentID, 0, PublicEnums.wfEnumDataSources.DB_DATASOURCE);
+                lWarehouseID = DataMethods.glGetDBValue(oClientInfo, "WarehouseID", "tdWarehouses", "MainParentID=" + lMainWarehouseID + " AND DimensionID=" + lDimension + " AND DimensionNumber=" + lNumber + " AND ParentID=" + lParentID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (bEdit)
                 {
                     // In edit mode existing numbers are skipped rather than renamed. With Start 1,
@@ -360,7 +360,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
                     while (lWarehouseID != 0)
                     {
                         lNumber += oEntry.lDelta;
-                        lWarehouseID = DataMethods.glGetDBValue(oClientInfo, "WarehouseID", "tdWarehouses", "MainParentID=" + lMainWarehouseID + " AND DimensionID=" + lDimension + " AND DimensionNumber=" + lNumber + " AND ParentID=" + lParentID, 0, PublicEnums.wfEnumDataSources.DB_DATASOURCE);
+                        lWarehouseID = DataMethods.glGetDBValue(oClientInfo, "WarehouseID", "tdWarehouses", "MainParentID=" + lMainWarehouseID + " AND DimensionID=" + lDimension + " AND DimensionNumber=" + lNumber + " AND ParentID=" + lParentID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                 }
                 // Format is a fixed digit width. Format 3 turns 7 into "007"; Format 0 leaves the
@@ -387,7 +387,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
 
                 // The movement lock always follows the location's warehouse type. A type without
                 // an exclusion resets any lock that is already set.
-                sMovementExclusion = DataMethods.gsGetDBValue(oClientInfo, "MovementExclusion", "tdWarehouseTypes", "WarehouseTypeID=" + oEntry.lType, "", PublicEnums.wfEnumDataSources.DB_DATASOURCE);
+                sMovementExclusion = DataMethods.gsGetDBValue(oClientInfo, "MovementExclusion", "tdWarehouseTypes", "WarehouseTypeID=" + oEntry.lType, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (sMovementExclusion.bIsNotNullOrEmpty())
                     StockLock.glSetLock(oClientInfo, lWarehouseID, "Warehouse", sMovementExclusion, lWarehouseID);
                 else StockLock.gbResetLock(oClientInfo, lWarehouseID, "Warehouse");
@@ -409,7 +409,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
                 return msGetNextDeviceNumber(oClientInfo, "LM000000", lDeviceType);
             // A given number is used as it is unless that description already exists. In that case
             // the next free one is used.
-            if (DataMethods.gbDBExists(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseDesc=" + DataTools.gsStr2Sql(sNumber), PublicEnums.wfEnumDataSources.DB_DATASOURCE))
+            if (DataMethods.gbDBExists(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseDesc=" + DataTools.gsStr2Sql(sNumber), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 return msGetNextDeviceNumber(oClientInfo, sNumber, lDeviceType);
             return sNumber;
         }
@@ -452,7 +452,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
                     sReturn = DataTypeFunctions.gsCStr(lCounter);
                 // Counting continues until no warehouse has this description. Numbers already used
                 // by any warehouse are skipped, not only those of this device type.
-                if (!DataMethods.gbDBExists(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseDesc=" + DataTools.gsStr2Sql(StringFunctions.Left(sNumber, lStart) + sReturn), PublicEnums.wfEnumDataSources.DB_DATASOURCE))
+                if (!DataMethods.gbDBExists(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseDesc=" + DataTools.gsStr2Sql(StringFunctions.Left(sNumber, lStart) + sReturn), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     //ende: wenn letzte Nummerierung nicht vorahnden ist
                     break;
@@ -469,7 +469,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
         private static bool mbSetInactive(ClientInfo oClientinfo, int lParentID, bool bInActive)
         {
             DataMethods2.glDBUpdate(oClientinfo, "tdWarehouses", "InActive=" + DataTypeFunctions.glCInt(bInActive), "ParentID=" + lParentID);
-            Recordset oLocations = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdWarehouses", "ParentID=" + lParentID, "", "", PublicEnums.wfEnumDataSources.DB_DATASOURCE);
+            Recordset oLocations = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdWarehouses", "ParentID=" + lParentID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oLocations.EOF)
             {
                 if (!mbSetInactive(oClientinfo, oLocations.get_Item("WarehouseID").lValue, bInActive)) return false;

@@ -113,16 +113,16 @@ namespace dorrador.FrontendSystem.AspSystem
 			switch (lCallerType)
 			{
 				case (int)wfEnumEntityTypes.Customers:
-					lID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "CustomerNumber=" + DataTools.gsStr2Sql(sCallerNumber), 0, wfEnumDataSources.NoCache);
+					lID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "CustomerNumber=" + DataTools.gsStr2Sql(sCallerNumber), 0, wfEnumDataSources.wfDataSourceData);
 					break;
 				case (int)wfEnumEntityTypes.Suppliers:
-					lID = DataMethods.glGetDBValue(oClientInfo, "SupplierID", "tdSuppliers", "SupplierNumber=" + DataTools.gsStr2Sql(sCallerNumber), 0, wfEnumDataSources.NoCache);
+					lID = DataMethods.glGetDBValue(oClientInfo, "SupplierID", "tdSuppliers", "SupplierNumber=" + DataTools.gsStr2Sql(sCallerNumber), 0, wfEnumDataSources.wfDataSourceData);
 					break;
 				case (int)wfEnumEntityTypes.Employees:
-					lID = DataMethods.glGetDBValue(oClientInfo, "EmployeeID", "tdEmployees", "EmployeeNumber=" + DataTools.gsStr2Sql(sCallerNumber), 0, wfEnumDataSources.NoCache);
+					lID = DataMethods.glGetDBValue(oClientInfo, "EmployeeID", "tdEmployees", "EmployeeNumber=" + DataTools.gsStr2Sql(sCallerNumber), 0, wfEnumDataSources.wfDataSourceData);
 					break;
 				case (int) wfEnumEntityTypes.Partners:
-					lID = DataMethods.glGetDBValue(oClientInfo, "PartnerID", "tdPartners", "PartnerNumber=" + DataTools.gsStr2Sql(sCallerNumber), 0, wfEnumDataSources.NoCache);
+					lID = DataMethods.glGetDBValue(oClientInfo, "PartnerID", "tdPartners", "PartnerNumber=" + DataTools.gsStr2Sql(sCallerNumber), 0, wfEnumDataSources.wfDataSourceData);
 					break;
 				default :
 					DynamicObject oData = new DynamicObject();
@@ -155,7 +155,7 @@ namespace dorrador.FrontendSystem.AspSystem
 
 
 			//--- Prüfe das eingegebene Kennwort ---
-			Recordset rsAccess = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBusinessLinkPasswords", "RecordID="+lID.ToString()+" AND EntityID="+lCallerType.ToString(),"","", wfEnumDataSources.NoCache);
+			Recordset rsAccess = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBusinessLinkPasswords", "RecordID="+lID.ToString()+" AND EntityID="+lCallerType.ToString(),"","", wfEnumDataSources.wfDataSourceData);
 
 			//--- Falsche Zugangsnummer ---
 			if (rsAccess.EOF)
@@ -194,7 +194,7 @@ namespace dorrador.FrontendSystem.AspSystem
 
 			sSQL += " AND MethodName=" + DataTools.gsStr2Sql(sMethod);
 			sSQL += " AND PermissionName='*'";
-			rsAccess = DataMethods.grsGetDBRecordset(oClientInfo, "Accept,Process,TaskUser", "tdBusinessLinkAccess", sSQL,"","", wfEnumDataSources.NoCache);
+			rsAccess = DataMethods.grsGetDBRecordset(oClientInfo, "Accept,Process,TaskUser", "tdBusinessLinkAccess", sSQL,"","", wfEnumDataSources.wfDataSourceData);
 
 			//--- Falsche Zugangsnummer ---
 			if (rsAccess.EOF)
@@ -217,7 +217,7 @@ namespace dorrador.FrontendSystem.AspSystem
 			//--- Status (Durchgeführt) ---
 			BusinessLinks.gbUpdateRequestJournal(oClientInfo, lRequestID, "Result", "2");
 			bool bDirectProcess = false;
-			bDirectProcess = DataMethods.gbGetDBValue(oClientInfo, "DirectProcess", "tsBusinessLinkMethods", "MethodName=" + DataTools.gsStr2Sql(sMethod), false, wfEnumDataSources.Cache);
+			bDirectProcess = DataMethods.gbGetDBValue(oClientInfo, "DirectProcess", "tsBusinessLinkMethods", "MethodName=" + DataTools.gsStr2Sql(sMethod), false, wfEnumDataSources.wfDataSourceData);
 			if (bDirectProcess)
 				bDirectProcess = rsAccess["Process"].bValue;
 			else
@@ -291,7 +291,7 @@ namespace dorrador.FrontendSystem.AspSystem
 			ClientInfo oInternalClientInfo = oClientInfo;
 
 			//--- Prüfe die Übergabeparameter ---
-			rsAccess = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBusinessLinkRequestJournal", "RequestID=" + lRequestID.ToString(),"","", wfEnumDataSources.NoCache);
+			rsAccess = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBusinessLinkRequestJournal", "RequestID=" + lRequestID.ToString(),"","", wfEnumDataSources.wfDataSourceData);
 
 			//--- Falsche Zugangsnummer ---
 			if (rsAccess.EOF)
@@ -303,16 +303,16 @@ namespace dorrador.FrontendSystem.AspSystem
 			if (bDirectProcess)
 			{
 				// switch to another client info, if this client is configured to do so
-				if (DataMethods.gbGetDBValue(oClientInfo, "Impersonate", "tdBusinessLinkPasswords", "RecordID=" + rsAccess["RecordID"].lValue.ToString() + " AND EntityID=" + rsAccess["EntityID"].lValue.ToString(), false, wfEnumDataSources.NoCache))
+				if (DataMethods.gbGetDBValue(oClientInfo, "Impersonate", "tdBusinessLinkPasswords", "RecordID=" + rsAccess["RecordID"].lValue.ToString() + " AND EntityID=" + rsAccess["EntityID"].lValue.ToString(), false, wfEnumDataSources.wfDataSourceData))
 				{
 					if (rsAccess["EntityID"].lValue == (int)wfEnumEntityTypes.Employees)
 					{
-						string sEmployeeInitials = DataMethods.gsGetDBValue(oClientInfo, "UserAccount", "tdEmployees", "EmployeeID=" + rsAccess["RecordID"].lValue.ToString(), "", wfEnumDataSources.NoCache);
+						string sEmployeeInitials = DataMethods.gsGetDBValue(oClientInfo, "UserAccount", "tdEmployees", "EmployeeID=" + rsAccess["RecordID"].lValue.ToString(), "", wfEnumDataSources.wfDataSourceData);
 						if (Extensions.bIsNotNullOrEmpty(sEmployeeInitials))
 						{
 							string sInSQL = "UserInitials=" + DataTools.gsStr2Sql(sEmployeeInitials);
-							sEmployeeInitials = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", sInSQL, "", wfEnumDataSources.OnlyCache);
-							string sUserPWD = DataMethods.gsGetDBValue(oClientInfo, "UserPWD", "tsUsers", sInSQL, "", wfEnumDataSources.OnlyCache);
+							sEmployeeInitials = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", sInSQL, "", wfEnumDataSources.wfDataSourceData);
+							string sUserPWD = DataMethods.gsGetDBValue(oClientInfo, "UserPWD", "tsUsers", sInSQL, "", wfEnumDataSources.wfDataSourceData);
 							if (Extensions.bIsNotNullOrEmpty(sEmployeeInitials))
 							{
 								oInternalClientInfo = Tools.goLoginUser(sEmployeeInitials, sUserPWD, oClientInfo.oClientProperties.get_sCurrentDatabase(false), oClientInfo.sAppName, oClientInfo.oClientProperties.lDivisionNr, DataTypeFunctions.dtNull, 0, true);

@@ -236,7 +236,7 @@ public class DialogPage : System.Web.UI.Page
         int LogID;
 
         // The ID is taken before any early exit below, so every ID drawn here is inserted.
-        LogID = RecordID.glGetNextRecordID(oClientInfo, "tsLogDialogCalls", PublicEnums.wfEnumDataSources.wfSysDataSourceBase);
+        LogID = RecordID.glGetNextRecordID(oClientInfo, "tsLogDialogCalls", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
         // Keeps the last 255 characters, because the page name at the end is what the suffix
         // checks below need.
@@ -295,7 +295,7 @@ public class DialogPage : System.Web.UI.Page
         oParams.AddParam("AddParams", sAddParams);
 
         var sSQLString = "INSERT INTO tsLogDialogCalls(LogID,LogDate,DatabaseName,UserName,DialogURL,AddParams) VALUES(@LogID,@LogDate,@DatabaseName,@UserName,@DialogURL,@AddParams)";
-        DataMethods2.glDBExecutePQ(oClientInfo, sSQLString, oParams, PublicEnums.wfEnumDataSources.wfSysDataSourceBase);
+        DataMethods2.glDBExecutePQ(oClientInfo, sSQLString, oParams, PublicEnums.wfEnumDataSources.wfDataSourceData);
     }
 
 

@@ -19,7 +19,7 @@ namespace dorrador.FrontendSystem.AspSystem
             sHeaders = "";
             sMethods = "";
 
-            Sys.Data.Recordset oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsWorkplaceTasks", "", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfSysDataSourceDefault);
+            Sys.Data.Recordset oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsWorkplaceTasks", "", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (oRS.EOF == false)
             {

@@ -23,9 +23,9 @@ namespace dorrador.FrontendSystem.AspSystem
 
             // System definitions in tsInfoViews are tried first, and a user-defined view with the
             // same name is only read when none is found there.
-            orsInfoView = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsInfoViews", "InfoViewName=" + Sys.Data.DataTools.gsStr2Sql(sInfoViewName), "", "", Sys.Data.PublicEnums.wfEnumDataSources.NonOfficeFirst);
+            orsInfoView = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsInfoViews", "InfoViewName=" + Sys.Data.DataTools.gsStr2Sql(sInfoViewName), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (orsInfoView.EOF)
-                orsInfoView = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsUserInfoViews", "InfoViewName=" + Sys.Data.DataTools.gsStr2Sql(sInfoViewName), "", "", Sys.Data.PublicEnums.wfEnumDataSources.NonOfficeOnly);
+                orsInfoView = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsUserInfoViews", "InfoViewName=" + Sys.Data.DataTools.gsStr2Sql(sInfoViewName), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Each failure case still yields a plain InfoView carrying only a message, so the
             // rendering below always has an object to call.
             if (orsInfoView.EOF)

@@ -75,7 +75,7 @@ namespace dorrador.FrontendSystem.AspSystem
             sWhere = "InfoViewName=" + Sys.Data.DataTools.gsStr2Sql(sInfoViewName) + " AND UserName=" + Sys.Data.DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) + " AND SettingName=" + Sys.Data.DataTools.gsStr2Sql(sSetting);
             // The existence check and the insert are separate statements, so two calls at the same
             // moment can both insert.
-            if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "SettingName", "tsInfoViewSettings", sWhere, Sys.Data.PublicEnums.wfEnumDataSources.NonOfficeOnly))
+            if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "SettingName", "tsInfoViewSettings", sWhere, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                 //--- 03a) Update
                 Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tsInfoViewSettings", "SettingValue=" + Sys.Data.DataTools.gsStr2Sql(sValue), sWhere);
             else
@@ -101,7 +101,7 @@ namespace dorrador.FrontendSystem.AspSystem
             //--- check in tsInfoViewSettings
             sWhere = "InfoViewName=" + Sys.Data.DataTools.gsStr2Sql(sInfoViewName) + " AND UserName=" + Sys.Data.DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) + " AND SettingName=" + Sys.Data.DataTools.gsStr2Sql(sSetting);
 
-            return Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tsInfoViewSettings", sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.NonOfficeOnly);
+            return Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tsInfoViewSettings", sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         public static int glGetInfoViewSetting(Sys.Data.ClientInfo oClientInfo, string sInfoViewName, string sSetting)
@@ -118,7 +118,7 @@ namespace dorrador.FrontendSystem.AspSystem
             //--- check in tsInfoViewSettings
             sWhere = "InfoViewName=" + Sys.Data.DataTools.gsStr2Sql(sInfoViewName) + " AND UserName=" + Sys.Data.DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) + " AND SettingName=" + Sys.Data.DataTools.gsStr2Sql(sSetting);
 
-            return Sys.Data.DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tsInfoViewSettings", sWhere, lDefault, Sys.Data.PublicEnums.wfEnumDataSources.NonOfficeOnly);
+            return Sys.Data.DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tsInfoViewSettings", sWhere, lDefault, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
     }
 }

@@ -128,10 +128,10 @@ namespace dorrador.FrontendApp.AspTabletTools
             string sClause = "InActive=0";
             string sFields = "ProjectNumber, StartDate";
             // Counts only active projects; the start date filter below affects nothing shown.
-            oDyn.set_Prop("Info1", Dict.gsTranslate(oClientInfo, "aktive Projekte") + " (" + DataMethods.glGetDBCount(oClientInfo, sTable, sClause, "*", PublicEnums.wfEnumDataSources.Default) + ")");
+            oDyn.set_Prop("Info1", Dict.gsTranslate(oClientInfo, "aktive Projekte") + " (" + DataMethods.glGetDBCount(oClientInfo, sTable, sClause, "*", PublicEnums.wfEnumDataSources.wfDataSourceData) + ")");
             sClause = sClause.gsClauseAnd("StartDate >= " + DateTime.Now.gs2Sql(false));
 
-            FastRecordset rstTemp = DataMethods.gfrsGetFastRecordset(oClientInfo, sFields, sTable, sClause, "", "", PublicEnums.wfEnumDataSources.Default);
+            FastRecordset rstTemp = DataMethods.gfrsGetFastRecordset(oClientInfo, sFields, sTable, sClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             return true;
         }
 

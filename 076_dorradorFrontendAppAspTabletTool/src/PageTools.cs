@@ -46,7 +46,7 @@ namespace dorrador.FrontendApp.AspTabletTools
             FastString sb = new FastString();
             FastRecordset rs = new FastRecordset();
             rs = DataMethods.gfrsGetFastRecordset(oClientInfo,
-                "ImageName,ModuleDesc,WindowOpenType", "tsTabModules", "ModuleName=" + DataTools.gsStr2Sql(sModule), "", "", PublicEnums.wfEnumDataSources.ConnectionString);
+                "ImageName,ModuleDesc,WindowOpenType", "tsTabModules", "ModuleName=" + DataTools.gsStr2Sql(sModule), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (rs.EOF) return "";
             sb.bAppend("<div class=\"divNavi\">" + StringFunctions.vbCrLf());
             string sImageName;
@@ -86,7 +86,7 @@ namespace dorrador.FrontendApp.AspTabletTools
             FastString sb = new FastString();
             FastRecordset rs = new FastRecordset();
             rs = DataMethods.gfrsGetFastRecordset(oClientInfo,
-                "ImageName,ModuleDesc,PagePath,WindowOpenType", "tsTabModules", "ModuleName=" + DataTools.gsStr2Sql(sModule), "", "", PublicEnums.wfEnumDataSources.ConnectionString);
+                "ImageName,ModuleDesc,PagePath,WindowOpenType", "tsTabModules", "ModuleName=" + DataTools.gsStr2Sql(sModule), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (rs.EOF) return "";
             sb.bAppend("<div class=\"divNaviSub\" >" + StringFunctions.vbCrLf());
             string sImageName;

@@ -99,7 +99,7 @@ Public Class AspCombo
 		sReturn = ""
 
 		' Get SQL statement for combo
-		sSourceQuery = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "SourceQuery", "tsDataCombo", "DataComboName=" & gs2Sql(sDataCombo), "", wfEnumDataSources.wfDefault)
+		sSourceQuery = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "SourceQuery", "tsDataCombo", "DataComboName=" & gs2Sql(sDataCombo), "", wfEnumDataSources.wfDataSourceData)
 
 		If sSourceQuery = "" Then
 			oClientInfo.LogSysEvent(vbCrLf & "Illegal DataComboName: """ & sDataCombo & """ at sCtlName: " & sCtlName & vbCrLf & "May be you've forgotten the <SRC>DataComboName</SRC> in the .XML that matches the SourceQuery-field in the DB for this DataCombo?")
@@ -111,11 +111,11 @@ Public Class AspCombo
 
 			rsCombo = Main.DataCombo.grsDataComboList(oClientInfo, Mid(sSourceQuery, 2))
 
-			sInactiveField = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "InActiveField", "tsDataCombo", "DataComboName=" & gs2Sql(sDataCombo), "", wfEnumDataSources.wfDefault)
-			iSortType = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "SortType", "tsDataCombo", "DataComboName=" & gs2Sql(sDataCombo), 0, wfEnumDataSources.wfDefault)
+			sInactiveField = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "InActiveField", "tsDataCombo", "DataComboName=" & gs2Sql(sDataCombo), "", wfEnumDataSources.wfDataSourceData)
+			iSortType = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "SortType", "tsDataCombo", "DataComboName=" & gs2Sql(sDataCombo), 0, wfEnumDataSources.wfDataSourceData)
 
 		Else
-			rsCombo = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "DataSource,SortType,TranslateDesc,PermissionEntity,InActiveField,UseSysEvent", "tsDataCombo", "DataComboName=" & DataTools.gsStr2Sql(sDataCombo), "", "", wfEnumDataSources.wfDefault)
+			rsCombo = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "DataSource,SortType,TranslateDesc,PermissionEntity,InActiveField,UseSysEvent", "tsDataCombo", "DataComboName=" & DataTools.gsStr2Sql(sDataCombo), "", "", wfEnumDataSources.wfDataSourceData)
 			If rsCombo.EOF Then
 				oClientInfo.LogSysEvent(vbCrLf & "Illegal DataComboName: """ & sDataCombo & """ at sCtlName: " & sCtlName & vbCrLf & "May be the SourceQuery doesn't return values?")
 				GoTo EndSub
@@ -149,7 +149,7 @@ Public Class AspCombo
 
 
 			' Add Licensing for UseSysDef
-			If iDataSource = wfEnumDataSources.wfDefault Then
+			If iDataSource = wfEnumDataSources.wfDataSourceData Then
 
 				aField = Nothing
 				aField2 = Nothing
@@ -622,7 +622,7 @@ EndSub:
 			' Get Settings
 			mGetBaseEditSettingsMethods(oClientInfo, sEntity, bBaseEdit, asMethodYes, asMethodNo)
 
-			rsEdit = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "MethodIndex,MethodDesc,Edition,NotEdition,MethodName,PartnerID,ModuleID,ShowInBaseDialog,ShowInContext", "tsEntityMethods", sWhere, "", "MethodIndex", wfEnumDataSources.wfDefault)
+			rsEdit = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "MethodIndex,MethodDesc,Edition,NotEdition,MethodName,PartnerID,ModuleID,ShowInBaseDialog,ShowInContext", "tsEntityMethods", sWhere, "", "MethodIndex", wfEnumDataSources.wfDataSourceData)
 
 			While Not rsEdit.EOF
 
@@ -697,7 +697,7 @@ EndSub:
 					sWhere = sWhere & " AND r.ShowInContext=-1"
 				End If
 
-				rsEdit = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "r.TabName,s.BaseEditName", "tsBaseEditSettings s INNER JOIN tsBaseEditSettingRegisters r ON s.SettingID=r.SettingID", sWhere, "", "", wfEnumDataSources.wfSQL)
+				rsEdit = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "r.TabName,s.BaseEditName", "tsBaseEditSettings s INNER JOIN tsBaseEditSettingRegisters r ON s.SettingID=r.SettingID", sWhere, "", "", wfEnumDataSources.wfDataSourceData)
 
 				While Not rsEdit.EOF
 					If Not sSetting = "" Then sSetting = sSetting & ","
@@ -708,7 +708,7 @@ EndSub:
 
 				If Not sSetting = "" Then
 					' get Pages of dialog
-					rsEdit = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "PageDesc,PageName,Edition,PartnerID,ModuleID", "tsBaseEditPages", "BaseEditName=" & DataTools.gsStr2Sql(sName) & " AND PageName IN (" & sSetting & ")", "", "PageIndex", wfEnumDataSources.wfDefault)
+					rsEdit = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "PageDesc,PageName,Edition,PartnerID,ModuleID", "tsBaseEditPages", "BaseEditName=" & DataTools.gsStr2Sql(sName) & " AND PageName IN (" & sSetting & ")", "", "PageIndex", wfEnumDataSources.wfDataSourceData)
 					While Not rsEdit.EOF
 						' only show if user has the corresponding edition and editionfeature
 						bEntry = Permissions.Editions.gbCheckUserEditions(oClientInfo, rsEdit.Item("Edition").sValue)
@@ -740,7 +740,7 @@ EndSub:
 		' # Edit
 		If bEdit Then
 			' Set EditEdition Off
-			sEdition = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "EditEdition", "tsEntities", "EntityName=" & DataTools.gsStr2Sql(sEntity), "", wfEnumDataSources.wfDefault)
+			sEdition = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "EditEdition", "tsEntities", "EntityName=" & DataTools.gsStr2Sql(sEntity), "", wfEnumDataSources.wfDataSourceData)
 			If sEdition = "-1" Then
 				bEdit = False
 			Else
@@ -765,7 +765,7 @@ EndSub:
 		' # New
 		If bNew Then
 			' Set EditEdition Off
-			sEdition = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "EditEdition", "tsEntities", "EntityName=" & gs2Sql(sEntity), "", wfEnumDataSources.wfDefault)
+			sEdition = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "EditEdition", "tsEntities", "EntityName=" & gs2Sql(sEntity), "", wfEnumDataSources.wfDataSourceData)
 			If sEdition = "-1" Then
 				bNew = False
 			Else
@@ -779,7 +779,7 @@ EndSub:
 
 			If bNew Then
 				' Check whether the base-edit for this entity allows adding new records
-				bNew = Sys.Data.DataMethods.gbDBExists(oClientInfo, "BaseEditName", "tsBaseEdit", "AllowNewRecords=-1 AND EntityName=" & DataTools.gsStr2Sql(sEntity), wfEnumDataSources.wfDefault)
+				bNew = Sys.Data.DataMethods.gbDBExists(oClientInfo, "BaseEditName", "tsBaseEdit", "AllowNewRecords=-1 AND EntityName=" & DataTools.gsStr2Sql(sEntity), wfEnumDataSources.wfDataSourceData)
 			End If
 
 			If bNew Then
@@ -1249,7 +1249,7 @@ EndSub:
 		sSrc = ""
 
 		' Get SQL statement for combo
-		sSourceQuery = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "SourceQuery", "tsDataCombo", "DataComboName=" & gs2Sql(sDataCombo), "", wfEnumDataSources.wfDefault)
+		sSourceQuery = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "SourceQuery", "tsDataCombo", "DataComboName=" & gs2Sql(sDataCombo), "", wfEnumDataSources.wfDataSourceData)
 
 		If sSourceQuery = "" Then
 			oClientInfo.LogSysEvent(vbCrLf & "Illegal DataComboName: " & sDataCombo & vbCrLf)
@@ -1257,9 +1257,9 @@ EndSub:
 			If Left(sSourceQuery, 1) = "$" Then
 				' DataCombo is built-in list
 				rsCombo = Main.DataCombo.grsDataComboList(oClientInfo, Mid(sSourceQuery, 2))
-				iSortType = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "SortType", "tsDataCombo", "DataComboName=" & gs2Sql(sDataCombo), 0, wfEnumDataSources.wfDefault)
+				iSortType = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "SortType", "tsDataCombo", "DataComboName=" & gs2Sql(sDataCombo), 0, wfEnumDataSources.wfDataSourceData)
 			Else
-				rsCombo = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "DataSource,SortType,TranslateDesc,PermissionEntity,InActiveField,UseSysEvent", "tsDataCombo", "DataComboName=" & DataTools.gsStr2Sql(sDataCombo), "", "", wfEnumDataSources.wfDefault)
+				rsCombo = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "DataSource,SortType,TranslateDesc,PermissionEntity,InActiveField,UseSysEvent", "tsDataCombo", "DataComboName=" & DataTools.gsStr2Sql(sDataCombo), "", "", wfEnumDataSources.wfDataSourceData)
 				If rsCombo.EOF Then
 					oClientInfo.LogSysEvent(vbCrLf & "Illegal DataComboName: " & sDataCombo & vbCrLf)
 					Return False
@@ -1292,7 +1292,7 @@ EndSub:
 				sSourceQuery = Replace(sSourceQuery, "$Language$", oClientInfo.oClientProperties.sCurrentLanguage, True)
 
 				' Add Licensing for UseSysDef
-				If iDataSource = wfEnumDataSources.wfDefault Then
+				If iDataSource = wfEnumDataSources.wfDataSourceData Then
 
 					aField = Nothing
 					aField2 = Nothing
@@ -1661,7 +1661,7 @@ EndSub:
 			sDataComboName = asHelp(UBound(asHelp))
 		End If
 
-		rsUserCombo = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "BusinessComponent,BusinessTaskFullName", "tsUserCombo", "UserComboName=" & DataTools.gsStr2Sql(sDataComboName), "", "", wfEnumDataSources.wfDefault)
+		rsUserCombo = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "BusinessComponent,BusinessTaskFullName", "tsUserCombo", "UserComboName=" & DataTools.gsStr2Sql(sDataComboName), "", "", wfEnumDataSources.wfDataSourceData)
 
 		If rsUserCombo.EOF Then
 			oClientInfo.LogSysEvent("UserCombo missing in table tsUserCombo: " & sDataCombo)
@@ -1711,7 +1711,7 @@ EndSub:
 		Dim sFields As String
 
 		' Get settings from tsSettings to find SettingID
-		lSettingsID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "SettingID", "tsBaseEditSettings", "EntityName=" & DataTools.gsStr2Sql(sEntity) & " AND UserName=" & DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), 0, wfEnumDataSources.wfSQL)
+		lSettingsID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "SettingID", "tsBaseEditSettings", "EntityName=" & DataTools.gsStr2Sql(sEntity) & " AND UserName=" & DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), 0, wfEnumDataSources.wfDataSourceData)
 
 		If bBaseEdit Then
 			' BaseEdit / Detail Methods
@@ -1727,7 +1727,7 @@ EndSub:
 		If lSettingsID = 0 Then
 			' there are no entries in tsSettings
 		Else
-			rs = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, sFields, "tsBaseEditSettingMethods", "SettingID=" & CStr(lSettingsID), "", "", wfEnumDataSources.wfSQL)
+			rs = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, sFields, "tsBaseEditSettingMethods", "SettingID=" & CStr(lSettingsID), "", "", wfEnumDataSources.wfDataSourceData)
 			While Not rs.EOF
 				If rs.Item(1).bValue Then
 					sSettingYes = sSettingYes & rs.Item(0).sValue & ";"

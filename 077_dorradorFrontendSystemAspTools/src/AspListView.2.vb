@@ -143,7 +143,7 @@ Partial Public Class AspListView
 				Sys.Main.Dictionary.gsTranslate(moClientInfo, "Gedruckt am") & " " &  System.DateTime.Today.ToShortDateString & " " & System.DateTime.Now.ToShortTimeString & " " & _
 				Sys.Main.Dictionary.gsTranslate(moClientInfo, "von") & " " & _
 				Sys.Main.User.gsGetUserDesc(moClientInfo))
-				sTmp = sys.Data.DataMethods.gsGetDBValue(moClientInfo, "DivisionDesc" , "tdDivisions" , "DivisionID=" & moClientInfo.oClientProperties.lDivisionNr, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceAuto)
+				sTmp = sys.Data.DataMethods.gsGetDBValue(moClientInfo, "DivisionDesc" , "tdDivisions" , "DivisionID=" & moClientInfo.oClientProperties.lDivisionNr, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 				' The division part is left out when no description is found for the client's
 				' division.
 				if (sTmp <> "")Then  fs.bAppend(", " & Sys.Main.Dictionary.gsTranslate(moClientInfo, "Betriebsstätte") & " " & sTmp  )
@@ -265,7 +265,7 @@ Partial Public Class AspListView
 						fs.bAppend("<TR><TD>" &  Sys.Main.Dictionary.gsTranslate(moClientInfo, "Gedruckt am") & " " & System.DateTime.Today.ToShortDateString & " " & System.DateTime.Now.ToShortTimeString & " " & Sys.Main.Dictionary.gsTranslate(moClientInfo, "von") & " " &  Sys.Main.User.gsGetUserDesc(moClientInfo) )
 						' sTmpHeader is reused for the division name. It is reset at the start of
 						' each page, so the title is looked up again per page.
-						sTmpHeader  = sys.Data.DataMethods.gsGetDBValue(moClientInfo, "DivisionDesc" , "tdDivisions" ,  "DivisionID=" & moClientInfo.oClientProperties.lDivisionNr, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceAuto)
+						sTmpHeader  = sys.Data.DataMethods.gsGetDBValue(moClientInfo, "DivisionDesc" , "tdDivisions" ,  "DivisionID=" & moClientInfo.oClientProperties.lDivisionNr, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 						If sTmpHeader <> "" Then fs.bAppend(", " & Sys.Main.Dictionary.gsTranslate(moClientInfo, "Betriebsstätte") & " " & sTmpHeader)
 						fs.bAppend("</TD></TR>" & sys.Tools.StringFunctions.vbCrLf)
 						if (bPrintCompanyInfo = True)Then
@@ -409,7 +409,7 @@ Partial Public Class AspListView
 
 					'IF First LOAD OR LastbFilter
 					If (mbFirstCall)Then
-						sTmp = sys.Data.DataMethods.gsGetDBValue(moClientInfo, "FilterXml", "tsListViewSettings", "SettingID=" & lSettID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceAuto)
+						sTmp = sys.Data.DataMethods.gsGetDBValue(moClientInfo, "FilterXml", "tsListViewSettings", "SettingID=" & lSettID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 						' A saved filter replaces the current filters unless filters already exist
 						' and no setting ID was passed in. A default call therefore keeps filters
 						' set by the caller, while an explicit setting ID always loads its saved

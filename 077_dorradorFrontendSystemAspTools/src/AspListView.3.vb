@@ -57,7 +57,7 @@ Partial Public Class AspListView
         sSearch = "SettingID=" & lSettingID & " AND ColumnName=" & gsStr2Sql(oCol.sID)
       End If
       Dim frsCol As FastRecordset = gfrsGetFastRecordset(moClientInfo, "ShowCol,ColWidth,Tooltip,UserColumnDesc,ForceClip",
-                                                         "tsListViewSettingCols", sSearch, "", "", wfEnumDataSources.wfSourceSystemDB)
+                                                         "tsListViewSettingCols", sSearch, "", "", wfEnumDataSources.wfDataSourceData)
       If Not frsCol.EOF Then
         ' Columns the code already hid and that are not optional keep their stored row ignored.
         ' Optional columns were hidden above, so for them the stored ShowCol decides.
@@ -86,7 +86,7 @@ Partial Public Class AspListView
     ' whole names.
     Dim sSQL As String = "SettingID=" & lSettingID
     Dim frs As FastRecordset = gfrsGetFastRecordset(moClientInfo, "ColumnName",
-                                                    "tsListViewSettingCols", sSQL, "", "ColPos", wfEnumDataSources.wfSourceSystemDB)
+                                                    "tsListViewSettingCols", sSQL, "", "ColPos", wfEnumDataSources.wfDataSourceData)
     While Not frs.EOF
       oFTS.bAppend(";")
       oFTS.bAppend(frs(0).sValue)
@@ -183,7 +183,7 @@ Partial Public Class AspListView
     End If
     ' With a setting but no matching row, the default False makes the column count as hidden.
     Dim bShowCol As Boolean = gbGetDBValue(moClientInfo, "ShowCol",
-                                           "tsListViewSettingCols", sSearch, False, wfEnumDataSources.wfSourceSystemDB)
+                                           "tsListViewSettingCols", sSearch, False, wfEnumDataSources.wfDataSourceData)
     Return Not bShowCol
   End Function
 
@@ -198,7 +198,7 @@ Partial Public Class AspListView
     End If
     ' With a setting but no matching row this returns "", not the column's own width.
     Return gsGetDBValue(moClientInfo, "ColWidth",
-                        "tsListViewSettingCols", sSearch, "", wfEnumDataSources.wfSourceSystemDB)
+                        "tsListViewSettingCols", sSearch, "", wfEnumDataSources.wfDataSourceData)
   End Function
 
   ''' <summary>
@@ -223,7 +223,7 @@ Partial Public Class AspListView
 
       ' When the user group already has columns, they are all copied and the method returns
       ' early, so code columns missing from that copy get no rows here.
-      If lOrigSettingID <> 0 AndAlso gbDBExists(moClientInfo, "SettingID", "tsListViewSettingCols", "SettingID=" & lOrigSettingID, wfEnumDataSources.wfSourceSystemDB) Then
+      If lOrigSettingID <> 0 AndAlso gbDBExists(moClientInfo, "SettingID", "tsListViewSettingCols", "SettingID=" & lOrigSettingID, wfEnumDataSources.wfDataSourceData) Then
         sSQL = "INSERT INTO tsListViewSettingCols (SettingID, ColumnName, ShowCol, ColWidth, ColPos, ColumnDesc, UserColumnDesc, Tooltip, ForceClip) SELECT " & lNewSettingID & ", ColumnName, ShowCol, ColWidth, ColPos, ColumnDesc, UserColumnDesc, Tooltip, ForceClip " & _
           " FROM  tsListViewSettingCols WHERE SettingID=" & lOrigSettingID
         glDBExecute(moClientInfo, sSQL)
@@ -233,7 +233,7 @@ Partial Public Class AspListView
     ' MAX(ColPos) is 0 when no rows exist. With 7 stored, new columns get positions 8, 9 and so
     ' on.
     lColPosMax = glGetDBValue(moClientInfo, "MAX(ColPos)",
-                              "tsListViewSettingCols", "SettingID=" & lNewSettingID, 0, wfEnumDataSources.wfSourceSystemDB)
+                              "tsListViewSettingCols", "SettingID=" & lNewSettingID, 0, wfEnumDataSources.wfDataSourceData)
 
     Dim sColumnName As String
     Dim bShowAll As Integer
@@ -247,7 +247,7 @@ Partial Public Class AspListView
       If sColumnName <> "" AndAlso Not oCol.bHidden Then
         sSQL = "SettingID=" & lNewSettingID & " AND ColumnName=" & gsStr2Sql(sColumnName)
         If Not gbDBExists(moClientInfo, "SettingID",
-                      "tsListViewSettingCols", sSQL, wfEnumDataSources.wfSourceSystemDB) Then
+                      "tsListViewSettingCols", sSQL, wfEnumDataSources.wfDataSourceData) Then
           If oCol.bOptional Then
             bShowAll = 0
           Else

@@ -155,7 +155,7 @@ Partial Public Class AspListView
                                                     "tsListViewSettings",
                                                     "SettingID=" & lSettingID,
                                                     "", "",
-                                                    wfEnumDataSources.wfDBClientProperty)
+                                                    wfEnumDataSources.wfDataSourceData)
                 If rs.EOF Then
                     goGetSettings = moSettings
                 Else
@@ -192,7 +192,7 @@ Partial Public Class AspListView
                                                                "tsListViewSettings", _
                                                                "SettingID=" & lSettingID, _
                                                                "", _
-                                                               wfEnumDataSources.wfDBClientProperty)
+                                                               wfEnumDataSources.wfDataSourceData)
         ' Only a setting owned by this user is flagged; for a user group setting no row keeps
         ' IsCurrent, but the ID is still stored as default below.
         If sSettingUserName = sUserName Then
@@ -212,7 +212,7 @@ Partial Public Class AspListView
                              "UserName", _
                              "tsListViewDefaultSettings", _
                              sWhere, _
-                             wfEnumDataSources.wfDBClientProperty) Then
+                             wfEnumDataSources.wfDataSourceData) Then
             'aktualisieren
             DataMethods2.glDBUpdate(oClientInfo, _
                                 "tsListViewDefaultSettings", _
@@ -254,7 +254,7 @@ Partial Public Class AspListView
                                                           "tsListViewSettings", _
                                                           sWhere, _
                                                           "", _
-                                                           wfEnumDataSources.wfDBClientProperty)
+                                                           wfEnumDataSources.wfDataSourceData)
         ' An empty ListViewName means the source setting was not found; the error is added to
         ' oErrors and 0 is returned in place of an ID.
         If sListViewName = "" Then
@@ -330,7 +330,7 @@ Partial Public Class AspListView
                                                            "tsListViewSettings", _
                                                            sWhere, _
                                                            "", "", _
-                                                           wfEnumDataSources.wfDBClientProperty)
+                                                           wfEnumDataSources.wfDataSourceData)
 
         ' Only when the user has no settings of their own are the user groups searched, in the
         ' order returned, and the first group whose setting user has at least one setting for this
@@ -355,7 +355,7 @@ Partial Public Class AspListView
                                                         "tsUserGroups", _
                                                         "UserGroupInitials=" & sUserGroup.gs2Sql, _
                                                         "", _
-                                                        wfEnumDataSources.wfDBClientProperty)
+                                                        wfEnumDataSources.wfDataSourceData)
                 If sSettingUser <> "" Then
                     sWhere = _
                         "ListViewName=" & sListViewName.gs2Sql & _
@@ -365,7 +365,7 @@ Partial Public Class AspListView
                                                                   "tsListViewSettings", _
                                                                   sWhere, _
                                                                   "", "", _
-                                                                  wfEnumDataSources.wfDBClientProperty)
+                                                                  wfEnumDataSources.wfDataSourceData)
                     If Not rsSettings.EOF Then Exit For
                 End If
             Next lCnt

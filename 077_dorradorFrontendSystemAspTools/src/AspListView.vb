@@ -137,17 +137,17 @@ Partial Public Class AspListView
             If mbSettingsRead Then Return mlSettingsRead
             sBasisClause = "ListViewName=" & gsStr2Sql(sSettingName) & " AND UserName=" & gsStr2Sql(moClientInfo.oClientProperties.sCurrentUser)
 
-            lSetting = glGetDBValue(moClientInfo, "DefaultSettingID", "tsListViewDefaultSettings", sBasisClause, 0, wfEnumDataSources.enuOnlyDatabase)
+            lSetting = glGetDBValue(moClientInfo, "DefaultSettingID", "tsListViewDefaultSettings", sBasisClause, 0, wfEnumDataSources.wfDataSourceData)
             ' The default ID is looked up again in tsListViewSettings, so a default that points at
             ' a deleted setting turns into 0 and the next steps run.
             If Not lSetting = 0 Then
-                lSetting = glGetDBValue(moClientInfo, "SettingID", "tsListViewSettings", "SettingID=" & lSetting, 0, wfEnumDataSources.enuOnlyDatabase)
+                lSetting = glGetDBValue(moClientInfo, "SettingID", "tsListViewSettings", "SettingID=" & lSetting, 0, wfEnumDataSources.wfDataSourceData)
             End If
             If lSetting = 0 Then
-                lSetting = glGetDBValue(moClientInfo, "SettingID", "tsListViewSettings", gsClauseAnd(sBasisClause, "IsCurrent=-1"), 0, wfEnumDataSources.enuOnlyDatabase)
+                lSetting = glGetDBValue(moClientInfo, "SettingID", "tsListViewSettings", gsClauseAnd(sBasisClause, "IsCurrent=-1"), 0, wfEnumDataSources.wfDataSourceData)
             End If
             If lSetting = 0 Then
-                lSetting = glGetDBValue(moClientInfo, "SettingID", "tsListViewSettings", sBasisClause, 0, wfEnumDataSources.enuOnlyDatabase)
+                lSetting = glGetDBValue(moClientInfo, "SettingID", "tsListViewSettings", sBasisClause, 0, wfEnumDataSources.wfDataSourceData)
             End If
             mbSettingsRead = True
             mlSettingsRead = lSetting
@@ -181,16 +181,16 @@ Partial Public Class AspListView
             aGroups = Split(sUserGroups, ";")
             For lCount = 0 To BasicFunctions.UBound(aGroups)
                 sUserGroup = aGroups(lCount)
-                sUser = gsGetDBValue(moClientInfo, "ListViewSettingUser", "tsUserGroups", "UserGroupInitials=" & gs2Sql(sUserGroup), "", wfEnumDataSources.enuOnlyDatabase)
+                sUser = gsGetDBValue(moClientInfo, "ListViewSettingUser", "tsUserGroups", "UserGroupInitials=" & gs2Sql(sUserGroup), "", wfEnumDataSources.wfDataSourceData)
                 If Not sUser = "" Then
                     sBasisClause = "ListViewName=" & gsStr2Sql(sSettingName) & " AND UserName=" & gs2Sql(sUser)
-                    lSetting = glGetDBValue(moClientInfo, "SettingID", "tsListViewSettings", gsClauseAnd(sBasisClause, "IsCurrent=-1"), 0, wfEnumDataSources.enuOnlyDatabase)
+                    lSetting = glGetDBValue(moClientInfo, "SettingID", "tsListViewSettings", gsClauseAnd(sBasisClause, "IsCurrent=-1"), 0, wfEnumDataSources.wfDataSourceData)
                     If Not lSetting = 0 Then
                         mbGroupSettingsRead = True
                         mlGroupSettingsRead = lSetting
                         Return lSetting
                     End If
-                    lSetting = glGetDBValue(moClientInfo, "SettingID", "tsListViewSettings", sBasisClause, 0, wfEnumDataSources.enuOnlyDatabase)
+                    lSetting = glGetDBValue(moClientInfo, "SettingID", "tsListViewSettings", sBasisClause, 0, wfEnumDataSources.wfDataSourceData)
                     If Not lSetting = 0 Then
                         mbGroupSettingsRead = True
                         mlGroupSettingsRead = lSetting

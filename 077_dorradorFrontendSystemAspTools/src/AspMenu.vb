@@ -108,10 +108,10 @@ Public Class AspMenu
                 oMenuFS.bAppend("gCallModalWindow('" & sWebPageRoot & "/ie50/help/registration/registration.aspx?ClientID=" & oClientInfo.sClientID & "','Registration','status=no', false, function(){});")
             End If
             Dim sCondition As String = "Setting='VersionInfo'"
-            Dim lValue As Integer = glGetDBValue(oClientInfo, "SettingValue", "tsSettings", sCondition, 0, wfEnumDataSources.wfAdminDB)
+            Dim lValue As Integer = glGetDBValue(oClientInfo, "SettingValue", "tsSettings", sCondition, 0, wfEnumDataSources.wfDataSourceData)
             If Not gbCheckVersionInfo(lValue) Then
-                If Not gbDBExists(oClientInfo, "Setting", "tsSettings", sCondition, wfEnumDataSources.wfAdminDB) Then
-                    glDBExecute(oClientInfo, "INSERT INTO tsSettings(Setting) VALUES('VersionInfo')", wfEnumDataSources.wfAdminDB)
+                If Not gbDBExists(oClientInfo, "Setting", "tsSettings", sCondition, wfEnumDataSources.wfDataSourceData) Then
+                    glDBExecute(oClientInfo, "INSERT INTO tsSettings(Setting) VALUES('VersionInfo')", wfEnumDataSources.wfDataSourceData)
                 End If
                 oSQLst = New FastString
                 Dim sDefaultEMail As String = gsGetSetting(oClientInfo, "EMail_Reg", "")
@@ -121,14 +121,14 @@ Public Class AspMenu
                 oSQLst.bAppend("<WebRootName>" + gsXMLEncode(SysOptions.sWebRootName(False, oClientInfo.sAppName)) + "</WebRootName>")
                 gbProcessVersionInfo(oClientInfo.sAppName, oSQLst.sString, oClientInfo.sAppPath)
                 lValue = glGetVersionInfo()
-                glDBUpdate(oClientInfo, "tsSettings", "SettingValue=" & gsStr2Sql(CStr(lValue)), sCondition, wfEnumDataSources.wfAdminDB)
+                glDBUpdate(oClientInfo, "tsSettings", "SettingValue=" & gsStr2Sql(CStr(lValue)), sCondition, wfEnumDataSources.wfDataSourceData)
             End If
             'AutoStart Procedures
             If gsGetClientValue(oClientInfo, "LoginProcedures", "") = "" Then
                 Dim bIsDemo As Boolean = False
-                bIsDemo = gbGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='ShowDemoWelcome'", False, wfEnumDataSources.wfAdminDB)
+                bIsDemo = gbGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='ShowDemoWelcome'", False, wfEnumDataSources.wfDataSourceData)
                 If bIsDemo Then
-                    bIsDemo = (oClientInfo.oClientProperties.sCurrentDatabase(False) = gsGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='DemoDB_UserAccounts'", "wfData", wfEnumDataSources.wfAdminDB))
+                    bIsDemo = (oClientInfo.oClientProperties.sCurrentDatabase(False) = gsGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='DemoDB_UserAccounts'", "wfData", wfEnumDataSources.wfDataSourceData))
                     If bIsDemo Then
                         If gbIsIEAny(oClientInfo) Then
                             oMenuFS.bAppend("window.showModelessDialog('" & sWebPageRoot & "/ie50/system/usermanagement/SaaS/dlgDemoWelcome.aspx?ClientID=" & oClientInfo.sClientID & "','Edition','status=no');")
@@ -150,7 +150,7 @@ Public Class AspMenu
                     oMenuFS.bAppend(msOpenPageString(oClientInfo, sPage, "", lMode, "", b50))
                 End If
                 'Open Favorites if AutoStart property is set
-                If gbDBExists(oClientInfo, "FavoriteIndex", "tsFavorites", "FavoriteAutostart<>0 AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), wfEnumDataSources.wfAdminDB) Then
+                If gbDBExists(oClientInfo, "FavoriteIndex", "tsFavorites", "FavoriteAutostart<>0 AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), wfEnumDataSources.wfDataSourceData) Then
                     Dim oRs As Recordset
                     Dim sCmdID As String
                     Dim sCmdName As String
@@ -158,15 +158,15 @@ Public Class AspMenu
                     Dim sEdition As String
                     Dim sAllErr As String
                     Dim iCount1 As Integer
-                    oRs = grsGetDBRecordset(oClientInfo, "FavoriteCmdID", "tsFavorites", "FavoriteAutostart<>0 AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), "", "", wfEnumDataSources.wfAdminDB)
+                    oRs = grsGetDBRecordset(oClientInfo, "FavoriteCmdID", "tsFavorites", "FavoriteAutostart<>0 AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), "", "", wfEnumDataSources.wfDataSourceData)
                     Do Until oRs.EOF
                         sCmdID = oRs.Fields("FavoriteCmdID").sValue
-                        sCmdName = gsGetDBValue(oClientInfo, "ItemCommand", "tsMenuTree", "ItemID=" & gs2Sql(sCmdID), "", wfEnumDataSources.wfSystemDB)
-                        sDesc = gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", "ItemID=" & gs2Sql(sCmdID), "", wfEnumDataSources.wfSystemDB)
+                        sCmdName = gsGetDBValue(oClientInfo, "ItemCommand", "tsMenuTree", "ItemID=" & gs2Sql(sCmdID), "", wfEnumDataSources.wfDataSourceData)
+                        sDesc = gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", "ItemID=" & gs2Sql(sCmdID), "", wfEnumDataSources.wfDataSourceData)
                         sDesc = Dictionary.gsTranslate(oClientInfo, sDesc)
-                        iWorkMode = glGetDBValue(oClientInfo, "WindowMode", "tsMenuTree", "ItemID=" & gs2Sql(sCmdID), 0, wfEnumDataSources.wfSystemDB)
+                        iWorkMode = glGetDBValue(oClientInfo, "WindowMode", "tsMenuTree", "ItemID=" & gs2Sql(sCmdID), 0, wfEnumDataSources.wfDataSourceData)
                         ' Check Editions
-                        sEdition = gsGetDBValue(oClientInfo, "Edition", "tsMenuTree", "ItemID=" & gs2Sql(sCmdID), "", wfEnumDataSources.wfSystemDB)
+                        sEdition = gsGetDBValue(oClientInfo, "Edition", "tsMenuTree", "ItemID=" & gs2Sql(sCmdID), "", wfEnumDataSources.wfDataSourceData)
                         If Not gbCheckUserEditions(oClientInfo, sEdition) Then
                             sAllErr = Dictionary.gsTranslate(oClientInfo, "Sie haben keine Berechtigung für $1.")
                             sAllErr = sAllErr.Replace("$1", sDesc)
@@ -211,7 +211,7 @@ Public Class AspMenu
         Dim sBGColor As String = ""
         Dim sBGColorDiv As String = ""
         Try
-            sBGColor = gsGetDBValue(oClientInfo, "MenuColor", "tdDivisions", "DivisionID=" & oClientInfo.oClientProperties.lDivisionNr, "", wfEnumDataSources.wfTempDB)
+            sBGColor = gsGetDBValue(oClientInfo, "MenuColor", "tdDivisions", "DivisionID=" & oClientInfo.oClientProperties.lDivisionNr, "", wfEnumDataSources.wfDataSourceData)
         Catch ex As Exception
         End Try
         sBGColorDiv = sBGColor
@@ -245,11 +245,11 @@ Public Class AspMenu
         'Divisionstext
         Dim sDivisionText As String = ""
         Try
-            sDivisionText = gsGetDBValue(oClientInfo, "MenuText", "tdDivisions", "DivisionID=" & oClientInfo.oClientProperties.lDivisionNr, "", wfEnumDataSources.wfTempDB)
+            sDivisionText = gsGetDBValue(oClientInfo, "MenuText", "tdDivisions", "DivisionID=" & oClientInfo.oClientProperties.lDivisionNr, "", wfEnumDataSources.wfDataSourceData)
         Catch ex As Exception
         End Try
         If gbCBool(gsGetSetting(oClientInfo, "ShowDatabaseNameInMenu", "")) Then
-            sDivisionText = gsGetDBValue(oClientInfo, "DatabaseDesc", "tsDatabases", "DatabaseName=" & gs2Sql(oClientInfo.oClientProperties.sCurrentDatabase(False)), "", wfEnumDataSources.wfAdminDB) & " " & sDivisionText
+            sDivisionText = gsGetDBValue(oClientInfo, "DatabaseDesc", "tsDatabases", "DatabaseName=" & gs2Sql(oClientInfo.oClientProperties.sCurrentDatabase(False)), "", wfEnumDataSources.wfDataSourceData) & " " & sDivisionText
         End If
 
         sURL = gsGetClientValue(oClientInfo, "PermissionSimUser", "")
@@ -259,7 +259,7 @@ Public Class AspMenu
         End If
 
         If bUIVersion60 AndAlso sBGColorDiv <> "" AndAlso sDivisionText = "" Then
-            sDivisionText = gsGetDBValue(oClientInfo, "DivisionDesc", "tdDivisions", "DivisionID=" & oClientInfo.oClientProperties.lDivisionNr, "", wfEnumDataSources.wfTempDB)
+            sDivisionText = gsGetDBValue(oClientInfo, "DivisionDesc", "tdDivisions", "DivisionID=" & oClientInfo.oClientProperties.lDivisionNr, "", wfEnumDataSources.wfDataSourceData)
         End If
         If sDivisionText <> "" Then
             If bUIVersion60 Then
@@ -540,12 +540,12 @@ Public Class AspMenu
                         Else
                             If sText = "wfFavorites" Then
                                 sUser = oClientInfo.oClientProperties.sCurrentUser
-                                oRs = grsGetDBRecordset(oClientInfo, "FavoriteDesc,FavoriteCmdID", "tsFavorites", "UserName=" & gs2Sql(sUser), "", "FavoriteIndex", wfEnumDataSources.wfAdminDB)
+                                oRs = grsGetDBRecordset(oClientInfo, "FavoriteDesc,FavoriteCmdID", "tsFavorites", "UserName=" & gs2Sql(sUser), "", "FavoriteIndex", wfEnumDataSources.wfDataSourceData)
                                 iCount = 0
                                 Do While Not oRs.EOF
-                                    sIcon = CStr(glGetDBValue(oClientInfo, "IconID", "tsMenuTree", "ItemID=" & gs2Sql(oRs.Fields(1).sValue), 0, wfEnumDataSources.wfSystemDB))
+                                    sIcon = CStr(glGetDBValue(oClientInfo, "IconID", "tsMenuTree", "ItemID=" & gs2Sql(oRs.Fields(1).sValue), 0, wfEnumDataSources.wfDataSourceData))
                                     sIcon = sWebPageRoot & "/images/tasks/task_main_" & sIcon & ".gif"
-                                    sEdition = gsGetDBValue(oClientInfo, "Edition", "tsMenuTree", "ItemID=" & gs2Sql(oRs.Fields(1).sValue), "*", wfEnumDataSources.wfSystemDB)
+                                    sEdition = gsGetDBValue(oClientInfo, "Edition", "tsMenuTree", "ItemID=" & gs2Sql(oRs.Fields(1).sValue), "*", wfEnumDataSources.wfDataSourceData)
                                     If gbCheckUserEditions(oClientInfo, sEdition) Then
                                         oString.bAppend("<tr onclick=""gMenuRestore2();javascript:MnuOpenFavorite('" & oRs.Fields(1).sValue & "')"" tabindex=-1 ")
                                         If Not bDesignMode Then
@@ -569,12 +569,12 @@ Public Class AspMenu
                                 oRs.Close()
                             ElseIf sText = "wfUserGroupFavorites" Then
                                 sUser = oClientInfo.oClientProperties.sCurrentUser
-                                oRs = grsGetDBRecordset(oClientInfo, "FavoriteDesc,FavoriteCmdID", "tsUserGroupMembers INNER JOIN tsUserGroupFavorites ON tsUserGroupMembers.UserGroup = tsUserGroupFavorites.UserGroup", "tsUserGroupMembers.MemberName=" & gs2Sql(sUser), "", "tsUserGroupFavorites.UserGroup, FavoriteIndex", wfEnumDataSources.wfTempDB)
+                                oRs = grsGetDBRecordset(oClientInfo, "FavoriteDesc,FavoriteCmdID", "tsUserGroupMembers INNER JOIN tsUserGroupFavorites ON tsUserGroupMembers.UserGroup = tsUserGroupFavorites.UserGroup", "tsUserGroupMembers.MemberName=" & gs2Sql(sUser), "", "tsUserGroupFavorites.UserGroup, FavoriteIndex", wfEnumDataSources.wfDataSourceData)
                                 iCount = 0
                                 Do While Not oRs.EOF
-                                    sIcon = CStr(glGetDBValue(oClientInfo, "IconID", "tsMenuTree", "ItemID=" & gs2Sql(oRs.Fields(1).sValue), 0, wfEnumDataSources.wfSystemDB))
+                                    sIcon = CStr(glGetDBValue(oClientInfo, "IconID", "tsMenuTree", "ItemID=" & gs2Sql(oRs.Fields(1).sValue), 0, wfEnumDataSources.wfDataSourceData))
                                     sIcon = sWebPageRoot & "/images/tasks/task_main_" & sIcon & ".gif"
-                                    sEdition = gsGetDBValue(oClientInfo, "Edition", "tsMenuTree", "ItemID=" & gs2Sql(oRs.Fields(1).sValue), "*", wfEnumDataSources.wfSystemDB)
+                                    sEdition = gsGetDBValue(oClientInfo, "Edition", "tsMenuTree", "ItemID=" & gs2Sql(oRs.Fields(1).sValue), "*", wfEnumDataSources.wfDataSourceData)
                                     If gbCheckUserEditions(oClientInfo, sEdition) Then
                                         oString.bAppend("<tr onclick=""gMenuRestore2();javascript:MnuOpenFavorite('" & oRs.Fields(1).sValue & "')"" tabindex=-1 ")
                                         If Not bDesignMode Then

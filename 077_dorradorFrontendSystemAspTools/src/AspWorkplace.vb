@@ -169,7 +169,7 @@ Public Class AspWorkplace
             End If
             Return (rsPages)
         Catch ex As Exception
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             Return (Nothing)
         End Try
     End Function
@@ -200,7 +200,7 @@ Public Class AspWorkplace
         ' get an empty pageindex
         If lPageIndex = 0 Then
             lPageIndex = 10000
-            While gbDBExists(oClientInfo, "PageIndex", "tdWorkplacePages", "PageIndex=" & lPageIndex, wfEnumDataSources.SystemDB)
+            While gbDBExists(oClientInfo, "PageIndex", "tdWorkplacePages", "PageIndex=" & lPageIndex, wfEnumDataSources.wfDataSourceData)
                 lPageIndex = lPageIndex + 100
             End While
         End If
@@ -245,7 +245,7 @@ Public Class AspWorkplace
         ' get an empty pageindex
         If lPageIndex = 0 Then
             lPageIndex = 10000
-            While gbDBExists(oClientInfo, "PageIndex", "tdWorkplacePages", "PageIndex=" & lPageIndex, wfEnumDataSources.SystemDB)
+            While gbDBExists(oClientInfo, "PageIndex", "tdWorkplacePages", "PageIndex=" & lPageIndex, wfEnumDataSources.wfDataSourceData)
                 lPageIndex = lPageIndex + 100
             End While
         End If
@@ -281,7 +281,7 @@ Public Class AspWorkplace
 
         ' A duplicate pair of group and page adds a translated error to oErrors and returns
         ' False without inserting.
-        If gbDBExists(oClientInfo, "GroupName", "tdWorkplacePageUserGroups", "GroupName=" & gsStr2Sql(sGroupName) & " AND PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.SystemDB) Then
+        If gbDBExists(oClientInfo, "GroupName", "tdWorkplacePageUserGroups", "GroupName=" & gsStr2Sql(sGroupName) & " AND PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.wfDataSourceData) Then
             oClientInfo.oErrors.bAdd(gsTranslate(oClientInfo, "Diese Gruppe existiert bereits!"))
             Return (False)
         End If
@@ -308,7 +308,7 @@ Public Class AspWorkplace
 
         ' A duplicate pair of user and page adds a translated error to oErrors and returns
         ' False without inserting.
-        If gbDBExists(oClientInfo, "UserName", "tdWorkplacePageUsers", "UserName=" & gsStr2Sql(sUserName) & " AND PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.SystemDB) Then
+        If gbDBExists(oClientInfo, "UserName", "tdWorkplacePageUsers", "UserName=" & gsStr2Sql(sUserName) & " AND PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.wfDataSourceData) Then
             oClientInfo.oErrors.bAdd(gsTranslate(oClientInfo, "Dieser Benutzer existiert bereits!"))
             Return (False)
         End If
@@ -453,7 +453,7 @@ Public Class AspWorkplace
     ''' </summary>
     Public Shared Function gbUpdateWorkplacePageUserSettings(ByVal oClientInfo As ClientInfo, ByVal sPageName As String, ByVal lPageIndex As Integer) As Boolean
         Dim sSQL As String = String.Empty
-        If Not gbDBExists(oClientInfo, "PageName", "tdWorkplaceUserSettings", "PageName=" & gsStr2Sql(sPageName) & " AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), wfEnumDataSources.SystemDB) Then
+        If Not gbDBExists(oClientInfo, "PageName", "tdWorkplaceUserSettings", "PageName=" & gsStr2Sql(sPageName) & " AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), wfEnumDataSources.wfDataSourceData) Then
             sSQL = "INSERT tdWorkplaceUserSettings(UserName,PageName,PageIndex,ShowPage)VALUES($01,$02,$03,-1)"
         Else
             sSQL = "UPDATE tdWorkplaceUserSettings SET PageIndex=$03 WHERE UserName=$01 AND PageName=$02"
@@ -475,7 +475,7 @@ Public Class AspWorkplace
     ''' </summary>
     Public Shared Function gbUpdateWorkplacePageUserSettings(ByVal oClientInfo As ClientInfo, ByVal sPageName As String, ByVal bShowPage As Boolean) As Boolean
         Dim sSQL As String = String.Empty
-        If Not gbDBExists(oClientInfo, "PageName", "tdWorkplaceUserSettings", "PageName=" & gsStr2Sql(sPageName) & " AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), wfEnumDataSources.SystemDB) Then
+        If Not gbDBExists(oClientInfo, "PageName", "tdWorkplaceUserSettings", "PageName=" & gsStr2Sql(sPageName) & " AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), wfEnumDataSources.wfDataSourceData) Then
             sSQL = "INSERT tdWorkplaceUserSettings(UserName,PageName,ShowPage)VALUES($01,$02,$03)"
         Else
             sSQL = "UPDATE tdWorkplaceUserSettings SET ShowPage=$03 WHERE UserName=$01 AND PageName=$02"
@@ -502,7 +502,7 @@ Public Class AspWorkplace
             glDBDelete(oClientInfo, "tdWorkplaceUserSettings", "UserName=" & gsStr2Sql(sUserName) & " AND PageName=" & gsStr2Sql(sPageName))
             Return (True)
         Catch ex As Exception
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             Return (False)
         End Try
     End Function
@@ -512,7 +512,7 @@ Public Class AspWorkplace
             glDBDelete(oClientInfo, "tdWorkplacePageUserGroups", "GroupName=" & gsStr2Sql(sGroupName) & " AND PageName=" & gsStr2Sql(sPageName))
             Return (True)
         Catch ex As Exception
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             Return (False)
         End Try
     End Function
@@ -525,7 +525,7 @@ Public Class AspWorkplace
             glDBDelete(oClientInfo, "tdWorkplacePageUserGroups", "PageName=" & gsStr2Sql(sPageName))
             Return (True)
         Catch ex As Exception
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             Return (False)
         End Try
     End Function
@@ -538,11 +538,11 @@ Public Class AspWorkplace
     ''' </summary>
     Public Shared Function gbSetWorkplacePageDefault(ByVal oClientInfo As ClientInfo, ByVal sPageName As String) As Boolean
         Try
-            Dim lCMSGroupID As Integer = glGetDBValue(oClientInfo, "CMSGroupID", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), 0, wfEnumDataSources.SystemDB)
-            Dim lCMSSiteID As Integer = glGetDBValue(oClientInfo, "CMSSiteID", "tdWorkplacePageUsers", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " AND PageName=" & gsStr2Sql(sPageName), 0, wfEnumDataSources.SystemDB)
+            Dim lCMSGroupID As Integer = glGetDBValue(oClientInfo, "CMSGroupID", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), 0, wfEnumDataSources.wfDataSourceData)
+            Dim lCMSSiteID As Integer = glGetDBValue(oClientInfo, "CMSSiteID", "tdWorkplacePageUsers", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " AND PageName=" & gsStr2Sql(sPageName), 0, wfEnumDataSources.wfDataSourceData)
             Dim sGroupList As String = gsGetUserGroups(oClientInfo, oClientInfo.oClientProperties.sCurrentUser, False, True)
 
-            If sGroupList.Length > 0 And gbDBExists(oClientInfo, "PageName", "tdWorkplacePageUserGroups", "PageName=" & gsStr2Sql(sPageName) & " AND GroupName IN (" & sGroupList & ")", wfEnumDataSources.SystemDB) Then
+            If sGroupList.Length > 0 And gbDBExists(oClientInfo, "PageName", "tdWorkplacePageUserGroups", "PageName=" & gsStr2Sql(sPageName) & " AND GroupName IN (" & sGroupList & ")", wfEnumDataSources.wfDataSourceData) Then
                 glDBDelete(oClientInfo, "tdWorkplacePageUsers", "PageName=" & gsStr2Sql(sPageName) & " AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser))
             Else
                 glDBUpdate(oClientInfo, "tdWorkplacePageUsers", "CMSSiteID=0", "PageName=" & gsStr2Sql(sPageName) & " AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser))
@@ -550,7 +550,7 @@ Public Class AspWorkplace
 
             Return (True)
         Catch ex As Exception
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             Return (False)
         End Try
     End Function
@@ -571,22 +571,22 @@ Public Class AspWorkplace
         Dim sSQL As String = String.Empty
 
         Try
-            If lCMSGroupID = 0 Then lCMSGroupID = glGetDBValue(oClientInfo, "CMSGroupID", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), 0, wfEnumDataSources.SystemDB)
+            If lCMSGroupID = 0 Then lCMSGroupID = glGetDBValue(oClientInfo, "CMSGroupID", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), 0, wfEnumDataSources.wfDataSourceData)
 
             ' An existing personal site on the user row is reused as is.
-            Dim lNewSiteID As Integer = glGetDBValue(oClientInfo, "CMSSiteID", "tdWorkplacePageUsers", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " AND PageName=" & gsStr2Sql(sPageName), 0, wfEnumDataSources.SystemDB)
+            Dim lNewSiteID As Integer = glGetDBValue(oClientInfo, "CMSSiteID", "tdWorkplacePageUsers", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " AND PageName=" & gsStr2Sql(sPageName), 0, wfEnumDataSources.wfDataSourceData)
 
             If lNewSiteID = 0 Then
-                Dim sPageDesc As String = gsGetDBValue(oClientInfo, "PageDesc", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), "", wfEnumDataSources.SystemDB)
+                Dim sPageDesc As String = gsGetDBValue(oClientInfo, "PageDesc", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), "", wfEnumDataSources.wfDataSourceData)
                 ' The site is found by "<translated description>:<user name>" within the
                 ' group. Because the key uses the translation, it only matches a site created
                 ' under the same translation.
-                lNewSiteID = glGetDBValue(oClientInfo, "SiteID", "tdCMSSites", "SiteDesc=" & gsStr2Sql(gsTranslate(oClientInfo, sPageDesc) & ":" & oClientInfo.oClientProperties.sCurrentUser) & " AND MainSiteGroupID=" & lCMSGroupID, 0, wfEnumDataSources.SystemDB)
+                lNewSiteID = glGetDBValue(oClientInfo, "SiteID", "tdCMSSites", "SiteDesc=" & gsStr2Sql(gsTranslate(oClientInfo, sPageDesc) & ":" & oClientInfo.oClientProperties.sCurrentUser) & " AND MainSiteGroupID=" & lCMSGroupID, 0, wfEnumDataSources.wfDataSourceData)
 
                 ' if it does not exist yet, create it
                 If lNewSiteID = 0 Then
                     rsInfo = grsGetDBRecordset(oClientInfo, "SiteTypeID, LayoutID,DesignerID", "tdCMSSiteGroups inner join tdcmsLayouts on tdCMSSiteGroups.ListLayoutID = tdcmsLayouts.LayoutID", _
-                        "SiteGroupID = " & lCMSGroupID, "", "", wfEnumDataSources.SystemDB)
+                        "SiteGroupID = " & lCMSGroupID, "", "", wfEnumDataSources.wfDataSourceData)
 
                     ' The new layout points to this copy of the designer section; the group's
                     ' list layout and its DesignerID are only read.
@@ -623,7 +623,7 @@ Public Class AspWorkplace
                 ' A new user row gets ShowType 1 (shown unless the user hides it) and
                 ' ChangeType 2 (changeable while the page flag is set), as
                 ' mbGetWorkplacePageSettings reads them.
-                If gbDBExists(oClientInfo, "PageName", "tdWorkplacePageUsers", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " AND PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.SystemDB) Then
+                If gbDBExists(oClientInfo, "PageName", "tdWorkplacePageUsers", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " AND PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.wfDataSourceData) Then
                     ' This overload changes only CMSSiteID and keeps the user's ShowType and
                     ' ChangeType.
                     If Not gbUpdateWorkplacePageUsers(oClientInfo, sPageName, lNewSiteID) Then Throw New Exception("Fehler in gbUpdateWorkplacePageUsers!")
@@ -632,9 +632,9 @@ Public Class AspWorkplace
                 End If
             End If
 
-            glSetWorkplacePageCustom = glGetDBValue(oClientInfo, "LayoutID", "tdCMSSites", "SiteID=" & lNewSiteID, 0, wfEnumDataSources.SystemDB)
+            glSetWorkplacePageCustom = glGetDBValue(oClientInfo, "LayoutID", "tdCMSSites", "SiteID=" & lNewSiteID, 0, wfEnumDataSources.wfDataSourceData)
         Catch ex As Exception
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             glSetWorkplacePageCustom = 0
         Finally
             If Not rsInfo Is Nothing Then
@@ -681,8 +681,8 @@ Public Class AspWorkplace
         End While
         rsPages.Close()
 
-        lCurPageIndex = glGetDBValue(oClientInfo, "PageIndex", "tdWorkplaceUserSettings", "PageName=" & gsStr2Sql(sPageName) & " AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), 0, wfEnumDataSources.SystemDB)
-        sUpperPage = gsGetDBValue(oClientInfo, "PageName", "tdWorkplaceUserSettings", "PageIndex=" & (lCurPageIndex - 100) & " AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), "", wfEnumDataSources.SystemDB)
+        lCurPageIndex = glGetDBValue(oClientInfo, "PageIndex", "tdWorkplaceUserSettings", "PageName=" & gsStr2Sql(sPageName) & " AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), 0, wfEnumDataSources.wfDataSourceData)
+        sUpperPage = gsGetDBValue(oClientInfo, "PageName", "tdWorkplaceUserSettings", "PageIndex=" & (lCurPageIndex - 100) & " AND UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), "", wfEnumDataSources.wfDataSourceData)
 
         If Not gbUpdateWorkplacePageUserSettings(oClientInfo, sPageName, lCurPageIndex - 100) Then Return (False)
         If Not gbUpdateWorkplacePageUserSettings(oClientInfo, sUpperPage, lCurPageIndex) Then Return (False)
@@ -707,16 +707,16 @@ Public Class AspWorkplace
         Dim lSystemSiteGroupID As Integer
 
         Try
-            While gbDBExists(oClientInfo, "PageName", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.SystemDB)
+            While gbDBExists(oClientInfo, "PageName", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.wfDataSourceData)
                 lNum = lNum + 1
                 sPageName = "WorkplaceGlobal" & lNum
             End While
 
             ' lCMSGroupID holds the template group here and is reused for the new group from
             ' the next insert on.
-            lCMSGroupID = glGetDBValue(oClientInfo, "CMSGroupID", "tdWorkplacePages", "PageName=" & gsStr2Sql("WorkplaceMyWorkplace"), 0, wfEnumDataSources.SystemDB)
+            lCMSGroupID = glGetDBValue(oClientInfo, "CMSGroupID", "tdWorkplacePages", "PageName=" & gsStr2Sql("WorkplaceMyWorkplace"), 0, wfEnumDataSources.wfDataSourceData)
             rsInfo = grsGetDBRecordset(oClientInfo, "SiteTypeID, LayoutID,DesignerID", "tdCMSSiteGroups inner join tdcmsLayouts on tdCMSSiteGroups.ListLayoutID = tdcmsLayouts.LayoutID", _
-                "SiteGroupID = " & lCMSGroupID, "", "", wfEnumDataSources.SystemDB)
+                "SiteGroupID = " & lCMSGroupID, "", "", wfEnumDataSources.wfDataSourceData)
 
             lOriginalNewSiteID = gnCopySection(oClientInfo, rsInfo.Item("DesignerID").sValue, gsTranslate(oClientInfo, sPageDesc) & ":" & oClientInfo.oClientProperties.sCurrentUser)
 
@@ -735,13 +735,13 @@ Public Class AspWorkplace
             sSQL = Replace(sSQL, "$3$", lCMSLayoutID, True)
             glDBExecute(oClientInfo, sSQL)
 
-            lSystemSiteGroupID = glGetDBValue(oClientInfo, "SiteGroupID", "tdCMSSiteGroups", "SiteGroupDesc=" & gsStr2Sql("System_Workplace"), 0, wfEnumDataSources.SystemDB)
+            lSystemSiteGroupID = glGetDBValue(oClientInfo, "SiteGroupID", "tdCMSSiteGroups", "SiteGroupDesc=" & gsStr2Sql("System_Workplace"), 0, wfEnumDataSources.wfDataSourceData)
             Dim sError As String = String.Empty
             ' Without a System_Workplace group, the new group is created but not placed in the
             ' group tree, and no error is raised.
             If lSystemSiteGroupID > 0 Then
                 If Not gbInsertGroupTree(oClientInfo, "CMSSiteGroups", gsCStr(lSystemSiteGroupID), gsCStr(lCMSGroupID), 3, sError) Then
-                    LogSysEvent(sError, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+                    LogSysEvent(sError, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
                     Throw New wfAppException("Es ist ein Fehler bei der Verarbeitung aufgetreten!")
                 End If
             End If
@@ -754,7 +754,7 @@ Public Class AspWorkplace
             oClientInfo.oErrors.bAdd(gsTranslate(oClientInfo, ex.Message))
             Return (String.Empty)
         Catch ex As Exception
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             Return (String.Empty)
         Finally
             If Not rsInfo Is Nothing Then
@@ -781,10 +781,10 @@ Public Class AspWorkplace
             lOldSiteID = mlCheckUniqueCustomWorkplacePage(oClientInfo, sPageDesc)
             If lOldSiteID > 0 Then
                 sPageName = gsGetDBValue(oClientInfo, "PageName", "tdWorkplacePages", "LEFT(PageName, 25)=" & gsStr2Sql("WorkplaceMyWorkplace" & oClientInfo.oClientProperties.sCurrentUser) & _
-                                         " AND PageDesc=" & gsStr2Sql(sPageDesc), "", wfEnumDataSources.SystemDB)
+                                         " AND PageDesc=" & gsStr2Sql(sPageDesc), "", wfEnumDataSources.wfDataSourceData)
                 If sPageName.Length = 0 Then Throw New wfAppException("Eine Seite mit diesem Namen existiert bereits!")
 
-                If Not gbDBExists(oClientInfo, "PageName", "tdWorkplacePageUsers", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " AND PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.SystemDB) Then
+                If Not gbDBExists(oClientInfo, "PageName", "tdWorkplacePageUsers", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " AND PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.wfDataSourceData) Then
                     ' gbDeleteCustomWorkplacePage removes only the user row, so a removed page
                     ' is put back here with its old site, ShowType 1 and ChangeType 2.
                     If Not gbAddWorkplacePageUser(oClientInfo, oClientInfo.oClientProperties.sCurrentUser, sPageName, lOldSiteID, 1, 2) Then Throw New wfAppException("Diese Seite konnte den aktiven Seiten nicht hinzugefügt werden!")
@@ -795,13 +795,13 @@ Public Class AspWorkplace
 
             ' The name is "WorkplaceMyWorkplace", then the user name, then the first free
             ' number. With 1 and 2 taken, the new page ends in 3.
-            While gbDBExists(oClientInfo, "PageName", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.SystemDB)
+            While gbDBExists(oClientInfo, "PageName", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.wfDataSourceData)
                 lNum = lNum + 1
                 sPageName = "WorkplaceMyWorkplace" & oClientInfo.oClientProperties.sCurrentUser & lNum
             End While
             ' The page shares the CMS group of the WorkplaceMyWorkplace page; only the site is
             ' personal.
-            lCMSGroupID = glGetDBValue(oClientInfo, "CMSGroupID", "tdWorkplacePages", "PageName=" & gsStr2Sql("WorkplaceMyWorkplace"), 0, wfEnumDataSources.SystemDB)
+            lCMSGroupID = glGetDBValue(oClientInfo, "CMSGroupID", "tdWorkplacePages", "PageName=" & gsStr2Sql("WorkplaceMyWorkplace"), 0, wfEnumDataSources.wfDataSourceData)
 
             If Not gbAddWorkplacePage(oClientInfo, sPageName, sPageDesc, lCMSGroupID, True, 0, String.Empty, 1) Then Throw New wfAppException("Es ist ein Fehler bei der Verarbeitung aufgetreten!")
 
@@ -814,7 +814,7 @@ Public Class AspWorkplace
             oClientInfo.oErrors.bAdd(gsTranslate(oClientInfo, ex.Message))
             Return (String.Empty)
         Catch ex As Exception
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             Return (String.Empty)
         End Try
     End Function
@@ -848,7 +848,7 @@ Public Class AspWorkplace
             Return (True)
         Catch ex As Exception
             oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             Return (False)
         End Try
     End Function
@@ -858,7 +858,7 @@ Public Class AspWorkplace
     ''' in any group, or 0.
     ''' </summary>
     Private Shared Function mlCheckUniqueCustomWorkplacePage(ByVal oClientInfo As ClientInfo, ByVal sPageDesc As String) As Integer
-        Return (glGetDBValue(oClientInfo, "SiteID", "tdCMSSites", "SiteDesc=" & gsStr2Sql(gsTranslate(oClientInfo, sPageDesc) & ":" & oClientInfo.oClientProperties.sCurrentUser), 0, wfEnumDataSources.SystemDB))
+        Return (glGetDBValue(oClientInfo, "SiteID", "tdCMSSites", "SiteDesc=" & gsStr2Sql(gsTranslate(oClientInfo, sPageDesc) & ":" & oClientInfo.oClientProperties.sCurrentUser), 0, wfEnumDataSources.wfDataSourceData))
     End Function
 
 #End Region 'Public Functions...
@@ -910,7 +910,7 @@ Public Class AspWorkplace
             oHTML.bAppend(oPageHTML.sString)
             Return (True)
         Catch ex As Exception
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             Return (False)
         Finally
             If Not oPageHTML Is Nothing Then
@@ -1051,7 +1051,7 @@ Public Class AspWorkplace
             oHTML.bAppend(oHeaderHTML.sString)
             Return (True)
         Catch ex As Exception
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             Return (False)
         Finally
             If Not oHeaderHTML Is Nothing Then
@@ -1153,7 +1153,7 @@ Public Class AspWorkplace
 
             Return (True)
         Catch ex As Exception
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             Return (False)
         Finally
             If Not oJavaHTML Is Nothing Then
@@ -1227,7 +1227,7 @@ Public Class AspWorkplace
         Try
             rsInfo = gfrsGetFastRecordset(oClientInfo, "ShowType,ChangeType", "tdWorkplacePageUsers", _
                 "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & _
-                "AND PageName=" & gsStr2Sql(sPageName), "", "", wfEnumDataSources.SystemDB)
+                "AND PageName=" & gsStr2Sql(sPageName), "", "", wfEnumDataSources.wfDataSourceData)
 
             If rsInfo.EOF Then
                 ' check group permissions
@@ -1244,7 +1244,7 @@ Public Class AspWorkplace
                 End If
             End If
 
-            bChangeable = gbGetDBValue(oClientInfo, "Changeable", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), False, wfEnumDataSources.SystemDB)
+            bChangeable = gbGetDBValue(oClientInfo, "Changeable", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), False, wfEnumDataSources.wfDataSourceData)
             ' The page flag is an upper limit. A page whose Changeable is False, or whose
             ' ChangeType is still 1 after the group lookup, ends as not changeable with
             ' ChangeType 0. ChangeType 0 is not changeable either. Any other ChangeType, such
@@ -1261,31 +1261,31 @@ Public Class AspWorkplace
             ' here, and ShowType 0 is hidden below.
             If lShowType = 1 Then
                 If Not gbDBExists(oClientInfo, "UserName", "tdWorkplaceUserSettings", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & _
-                                  "AND PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.SystemDB) Then
+                                  "AND PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.wfDataSourceData) Then
                     bShowPage = True
                 Else
                     bShowPage = gbGetDBValue(oClientInfo, "ShowPage", "tdWorkplaceUserSettings", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & _
-                                             "AND PageName=" & gsStr2Sql(sPageName), True, wfEnumDataSources.SystemDB)
+                                             "AND PageName=" & gsStr2Sql(sPageName), True, wfEnumDataSources.wfDataSourceData)
                 End If
             ElseIf lShowType = 3 Then
                 If Not gbDBExists(oClientInfo, "UserName", "tdWorkplaceUserSettings", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & _
-                    "AND PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.SystemDB) Then
+                    "AND PageName=" & gsStr2Sql(sPageName), wfEnumDataSources.wfDataSourceData) Then
                     bShowPage = False
                 Else
                     bShowPage = gbGetDBValue(oClientInfo, "ShowPage", "tdWorkplaceUserSettings", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & _
-                                     "AND PageName=" & gsStr2Sql(sPageName), False, wfEnumDataSources.SystemDB)
+                                     "AND PageName=" & gsStr2Sql(sPageName), False, wfEnumDataSources.wfDataSourceData)
                 End If
             End If
 
             ' A personal index of 0, or a missing settings row, falls back to the index in
             ' tdWorkplacePages.
             lPageIndex = glGetDBValue(oClientInfo, "PageIndex", "tdWorkplaceUserSettings", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & _
-                                      "AND PageName=" & gsStr2Sql(sPageName), 0, wfEnumDataSources.SystemDB)
+                                      "AND PageName=" & gsStr2Sql(sPageName), 0, wfEnumDataSources.wfDataSourceData)
 
             If lShowType = 0 Then bShowPage = False
             If lPageIndex = 0 Then
                 ' use index from page table
-                lPageIndex = glGetDBValue(oClientInfo, "PageIndex", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), 0, wfEnumDataSources.SystemDB)
+                lPageIndex = glGetDBValue(oClientInfo, "PageIndex", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), 0, wfEnumDataSources.wfDataSourceData)
             End If
 
             ' With UsePermissions off, user and group types are overridden, and this runs
@@ -1293,22 +1293,22 @@ Public Class AspWorkplace
             ' the page flag (ChangeType 2 or 0). ShowType 3 shows only with a settings row at
             ' ShowPage=-1. Every other type becomes 1 and is shown unless a row has
             ' ShowPage=0.
-            If Not gbGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName=" & gsStr2Sql("UsePermissions"), False, wfEnumDataSources.SystemDB) Then
-                bChangeable = gbGetDBValue(oClientInfo, "Changeable", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), False, wfEnumDataSources.SystemDB)
+            If Not gbGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName=" & gsStr2Sql("UsePermissions"), False, wfEnumDataSources.wfDataSourceData) Then
+                bChangeable = gbGetDBValue(oClientInfo, "Changeable", "tdWorkplacePages", "PageName=" & gsStr2Sql(sPageName), False, wfEnumDataSources.wfDataSourceData)
                 If bChangeable Then lChangeType = 2 Else lChangeType = 0
                 If lShowType = 3 Then
                     bShowPage = gbDBExists(oClientInfo, "PageName", "tdWorkplaceUserSettings", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & _
-                                           "AND PageName=" & gsStr2Sql(sPageName) & " AND ShowPage=-1", wfEnumDataSources.SystemDB)
+                                           "AND PageName=" & gsStr2Sql(sPageName) & " AND ShowPage=-1", wfEnumDataSources.wfDataSourceData)
                 Else
                     lShowType = 1
                     bShowPage = Not gbDBExists(oClientInfo, "PageName", "tdWorkplaceUserSettings", "UserName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & _
-                                               "AND PageName=" & gsStr2Sql(sPageName) & " AND ShowPage=0", wfEnumDataSources.SystemDB)
+                                               "AND PageName=" & gsStr2Sql(sPageName) & " AND ShowPage=0", wfEnumDataSources.wfDataSourceData)
                 End If
             End If
 
             Return (True)
         Catch ex As Exception
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             Return (False)
         Finally
             If Not rsInfo Is Nothing Then
@@ -1347,7 +1347,7 @@ Public Class AspWorkplace
             If sGroupList.Length = 0 Then Return (True)
 
             rsInfo = gfrsGetFastRecordset(oClientInfo, "ShowType, ChangeType", "tdWorkplacePageUserGroups", _
-                                          "PageName=" & gsStr2Sql(sPageName) & "AND GroupName IN (" & sGroupList & ")", "", "", wfEnumDataSources.SystemDB)
+                                          "PageName=" & gsStr2Sql(sPageName) & "AND GroupName IN (" & sGroupList & ")", "", "", wfEnumDataSources.wfDataSourceData)
             If rsInfo.EOF Then Return (True)
 
             ' find highest permission
@@ -1376,7 +1376,7 @@ Public Class AspWorkplace
 
             Return (True)
         Catch ex As Exception
-            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Errors, 0)
+            LogSysEvent(ex.Message, "dorrador", wfEnumEventLogEntryTypes.Error, 0)
             Return (False)
         Finally
             If Not rsInfo Is Nothing Then

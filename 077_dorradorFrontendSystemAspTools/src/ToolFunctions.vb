@@ -36,12 +36,12 @@ Public Class ToolFunctions
       sMasterField = "ClientID"
       sMasterFilter = sMasterField & "=" & oClientInfo.sClientID.gs2Sql
 
-      DataMethods2.glDBUpdate(oClientInfo, "tsClients", "ClientCookie='-1'", sMasterFilter, wfEnumDataSources.wfDBSource)
+      DataMethods2.glDBUpdate(oClientInfo, "tsClients", "ClientCookie='-1'", sMasterFilter, wfEnumDataSources.wfDataSourceData)
       sFieldValue = StringFunctions.Left(oClientInfo.sClientID, 12)
 
       sCookieName = "wfClientID_" & oClientInfo.oClientProperties.sCurrentUser
 
-      lCMSUsed = DataMethods.glGetDBValue(oClientInfo, "CMSUsed", "tsClients", sMasterFilter, 0, wfEnumDataSources.wfDBSource)
+      lCMSUsed = DataMethods.glGetDBValue(oClientInfo, "CMSUsed", "tsClients", sMasterFilter, 0, wfEnumDataSources.wfDataSourceData)
       If lCMSUsed = 11 Then sCookieName &= "_M"
       oResponse.Cookies.Item(sCookieName).Value = sFieldValue
       oResponse.Cookies.Item(sCookieName).Expires = DataTypeFunctions.DateAdd("d", 5, Today)
@@ -84,14 +84,14 @@ Public Class ToolFunctions
 
       sMasterFilter = "ClientID=" & oClientInfo.sClientID.gs2Sql
 
-      sFieldValue = DataMethods.gsGetDBValue(oClientInfo, "ClientCookie", "tsClients", sMasterFilter, "", wfEnumDataSources.wfDBSource)
+      sFieldValue = DataMethods.gsGetDBValue(oClientInfo, "ClientCookie", "tsClients", sMasterFilter, "", wfEnumDataSources.wfDataSourceData)
       If sFieldValue = "" Then
          Return True
       End If
 
       sCookieName = "wfClientID_" & oClientInfo.oClientProperties.sCurrentUser
 
-      lCMSUsed = DataMethods.glGetDBValue(oClientInfo, "CMSUsed", "tsClients", sMasterFilter, 0, wfEnumDataSources.wfDBSource)
+      lCMSUsed = DataMethods.glGetDBValue(oClientInfo, "CMSUsed", "tsClients", sMasterFilter, 0, wfEnumDataSources.wfDataSourceData)
       If lCMSUsed = 11 Then sCookieName &= "_M"
 
       Try
@@ -101,7 +101,7 @@ Public Class ToolFunctions
 
       If sFieldValue = "-1" Then
          'CookieTicket Initialisierung
-         DataMethods2.glDBUpdate(oClientInfo, "tsClients", "ClientCookie=" & DataTools.gsStr2Sql(sCookieValue), sMasterFilter, wfEnumDataSources.wfDBSource)
+         DataMethods2.glDBUpdate(oClientInfo, "tsClients", "ClientCookie=" & DataTools.gsStr2Sql(sCookieValue), sMasterFilter, wfEnumDataSources.wfDataSourceData)
          Return True
       ElseIf sFieldValue = sCookieValue Then
          Return True
@@ -179,7 +179,7 @@ Public Class ToolFunctions
       Dim sGroupByCol As String
 
       bVisible = False
-      rs = DataMethods.grsGetDBRecordset(oClientInfo, "a.AttributeName,a.AttributeDesc,a.AttributeType,a.FieldEntity", "tdAttributes a INNER JOIN tdAttributeTargets at ON a.AttributeName=at.AttributeName AND at.AttributeEntity=" & lEntityID, "", "", "", wfEnumDataSources.wfClientDB)
+      rs = DataMethods.grsGetDBRecordset(oClientInfo, "a.AttributeName,a.AttributeDesc,a.AttributeType,a.FieldEntity", "tdAttributes a INNER JOIN tdAttributeTargets at ON a.AttributeName=at.AttributeName AND at.AttributeEntity=" & lEntityID, "", "", "", wfEnumDataSources.wfDataSourceData)
 
       sSql = ""
       Do While Not rs.EOF
@@ -452,14 +452,14 @@ Public Class ToolFunctions
       'Url Filter wurde aktiviert, Fehler loggen
 
       'Load next ID for log
-      lLogID = RecordID.glGetNextRecordID(oClientInfo, "tsErrorLog", wfEnumDataSources.wfDBSource)
+      lLogID = RecordID.glGetNextRecordID(oClientInfo, "tsErrorLog", wfEnumDataSources.wfDataSourceData)
 
       sSql = " INSERT INTO tsErrorLog(LogID,LogDate,DatabaseName,UserName) VALUES(" & lLogID & ", " & DataTools.gsDateTime2Sql(Now) & ", " & DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase(False)) & ", " & DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & ")"
 
-      DataMethods2.glDBExecuteNoTrans(oClientInfo, sSql, wfEnumDataSources.wfDBSource)
+      DataMethods2.glDBExecuteNoTrans(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData)
 
-      DataMethods2.gbUpdateMemo(oClientInfo, "tsErrorLog", "MessageText", sLogMessage, "LogID=" & lLogID, wfEnumDataSources.wfDBSource)
-      DataMethods2.gbUpdateMemo(oClientInfo, "tsErrorLog", "CallStack", sCallStack, "LogID=" & lLogID, wfEnumDataSources.wfDBSource)
+      DataMethods2.gbUpdateMemo(oClientInfo, "tsErrorLog", "MessageText", sLogMessage, "LogID=" & lLogID, wfEnumDataSources.wfDataSourceData)
+      DataMethods2.gbUpdateMemo(oClientInfo, "tsErrorLog", "CallStack", sCallStack, "LogID=" & lLogID, wfEnumDataSources.wfDataSourceData)
 
       If lFilterMode = 1 Then Return True
 
@@ -481,10 +481,10 @@ Public Class ToolFunctions
       oQueryParams = New QueryParams
       oQueryParams.AddParamString("ParamName", sParam)
       oQueryParams.AddParamString("PageName", oRequest.Path)
-      mbOnWhiteList = DataMethods.gbDBExistsPQ(oClientInfo, "ParamName", "tsURLFilterWhiteList", "ParamName=@ParamName AND PageName=@PageName", oQueryParams, wfEnumDataSources.wfSystemDB)
+      mbOnWhiteList = DataMethods.gbDBExistsPQ(oClientInfo, "ParamName", "tsURLFilterWhiteList", "ParamName=@ParamName AND PageName=@PageName", oQueryParams, wfEnumDataSources.wfDataSourceData)
       If mbOnWhiteList Then Return True
 
-      mbOnWhiteList = DataMethods.gbDBExistsPQ(oClientInfo, "ParamName", "tsURLFilterWhiteList", "ParamName='*' AND PageName=@PageName", oQueryParams, wfEnumDataSources.wfSystemDB)
+      mbOnWhiteList = DataMethods.gbDBExistsPQ(oClientInfo, "ParamName", "tsURLFilterWhiteList", "ParamName='*' AND PageName=@PageName", oQueryParams, wfEnumDataSources.wfDataSourceData)
 
    End Function
 

@@ -15,7 +15,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
         {
             try
             {
-                Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, "PermissionName, PermissionDesc ", "tsSecDataPermissions", "", "", "PermissionDesc", PublicEnums.wfEnumDataSources.eSQL);
+                Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, "PermissionName, PermissionDesc ", "tsSecDataPermissions", "", "", "PermissionDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (!oRs.EOF)
                 {

@@ -15,7 +15,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
         {
             string sSql = "SELECT UserInitials FROM tsPrintBatch GROUP BY UserInitials";
 
-            Recordset oRs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql, PublicEnums.wfEnumDataSources.eSQL);
+            Recordset oRs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql, PublicEnums.wfEnumDataSources.wfDataSourceData);
  
             #region tragen tremd Items als erstesring
 
@@ -26,7 +26,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
                 sValues = oRs.Fields["UserInitials"].sValue;
                 // There is one lookup per owner. An owner with no tsUsers row gets an empty
                 // description, but the slot is kept so both lists stay aligned.
-                sDescriptions = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials=" + oRs.Fields["UserInitials"].sValue.gs2Sql(), "", PublicEnums.wfEnumDataSources.eDataServer);
+                sDescriptions = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials=" + oRs.Fields["UserInitials"].sValue.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 oRs.MoveNext();
             }
             
@@ -35,7 +35,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
             while (!oRs.EOF)
             {
                 sValues = sValues + ";" + oRs.Fields["UserInitials"].sValue;
-                sDescriptions = sDescriptions + ";" + DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials=" + oRs.Fields["UserInitials"].sValue.gs2Sql(),"", PublicEnums.wfEnumDataSources.eDataServer);
+                sDescriptions = sDescriptions + ";" + DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials=" + oRs.Fields["UserInitials"].sValue.gs2Sql(),"", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 oRs.MoveNext();
             }

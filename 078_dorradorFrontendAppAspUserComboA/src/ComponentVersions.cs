@@ -43,7 +43,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
                 #endregion
 
                 Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, "tdDimensionValues.ValueDesc,tdComponents.Status,tdComponents.VersionID", "tdComponents inner join tdDimensionValues on tdComponents.VersionID = tdDimensionValues.ValueID",
-                    "ProductID=" + lProduct + " AND VariantID=" + lV, "", "tdComponents.VersionID DESC", PublicEnums.wfEnumDataSources.eSQL);
+                    "ProductID=" + lProduct + " AND VariantID=" + lV, "", "tdComponents.VersionID DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 String sSW;
 

@@ -37,7 +37,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
                 // AddressFrom holds the allowed sender IDs, each written as
                 // "address,contact,list,0". An empty setting becomes "<ALL>", which allows every
                 // source.
-                string sTmp = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='AddressFrom'  AND UserID=" + sParams.gs2Sql(), "", PublicEnums.wfEnumDataSources.eSQL);
+                string sTmp = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='AddressFrom'  AND UserID=" + sParams.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 
                 // The stored value is wrapped in ";" so that a match on ";id;" cannot hit part of
                 // a longer ID. For example, ";1,0,0,0;" does not match ";11,0,0,0;".
@@ -51,8 +51,8 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
                 if  (sTmp.InStr(";" + sCurMailID + ";")>0
                     || sTmp == "<ALL>")
                 {
-                    sMail = DataMethods.gsGetDBValue(oClientInfo, "UserEMail", "tsUsers", "UserInitials=" + DataTools.gsStr2Sql(sParams), "", PublicEnums.wfEnumDataSources.eDataServer);
-                    sCurMailDesc = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials=" + DataTools.gsStr2Sql(sParams), "", PublicEnums.wfEnumDataSources.eDataServer);
+                    sMail = DataMethods.gsGetDBValue(oClientInfo, "UserEMail", "tsUsers", "UserInitials=" + DataTools.gsStr2Sql(sParams), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    sCurMailDesc = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials=" + DataTools.gsStr2Sql(sParams), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sMail.bIsNotNullOrEmpty())
                     {
                         // Assigning rather than appending is deliberate: sValues is either "" or
@@ -69,7 +69,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
                      , "tdAddresses.AddressID,tdAddresses.EMail,tdAddresses.Matchcode"
                      , "tdAddresses inner join tdEmployees  on tdEmployees.AddressID=tdAddresses.AddressID"
                      , "UserAccount=" + DataTools.gsStr2Sql(sParams) + " AND tdAddresses.EMail is not null"
-                     , "", "", PublicEnums.wfEnumDataSources.eSQL);
+                     , "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
                 while (!oRs.EOF)
@@ -109,7 +109,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
                         , "tdContacts.ContactID,tdContacts.EMail,tdContacts.Matchcode"
                         , "tdAddresses inner join tdContacts  on tdContacts.AddressID=tdAddresses.AddressID"
                         , "tdAddresses.AddressID=" + lAddressID + " AND tdContacts.EMail is not null"
-                        , "", "", PublicEnums.wfEnumDataSources.eSQL);
+                        , "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!oRs.EOF)
                     {
                         sCurMailID = lAddressID + "," + oRs["ContactID"].sValue+ ",0,0";
@@ -151,7 +151,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
                 {
                     oRs = DataMethods.grsGetDBRecordset(oClientInfo
                                             , "*"
-                                            , "tdMailingLists", "", "", "", PublicEnums.wfEnumDataSources.eSQL);
+                                            , "tdMailingLists", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!oRs.EOF)
                     {
                         sCurMailID = "0,0," + oRs["MailingListID"].lValue + ",0";

@@ -22,7 +22,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
             try
             {
                 // The filter "0=1" returns no rows, so only the column schema is read.
-                Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", sParams, "0=1", "", "", PublicEnums.wfEnumDataSources.eSQL);
+                Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", sParams, "0=1", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 foreach (dorrador.Sys.Data.Field oFld in oRs.Fields)
                 {

@@ -51,7 +51,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
 
                 Recordset oRsAllTasks;
 
-                oRsAllTasks = DataMethods.grsGetDBRecordset(oClientInfo, "PermissionName, PermissionDesc", "tsSecTaskPermissions", "", "", "PermissionDesc",PublicEnums.wfEnumDataSources.SysSource);
+                oRsAllTasks = DataMethods.grsGetDBRecordset(oClientInfo, "PermissionName, PermissionDesc", "tsSecTaskPermissions", "", "", "PermissionDesc",PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (!oRsAllTasks.EOF)
 
@@ -161,7 +161,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
 
                 // If no method row is found, the translated entity part is used as the default
                 // value.
-                sDescription = DataMethods.gsGetDBValue(oClientInfo, "MethodDesc", "tsEntityMethods", " EntityName LIKE " + Extensions.gs2Sql("%" + oSplitter[1] + "%") + "  and  MethodName LIKE " + Extensions.gs2Sql("%" + sTmp1 + "%"), Dictionary.gsTranslate(oClientInfo, oSplitter[1]), PublicEnums.wfEnumDataSources.DBSource);
+                sDescription = DataMethods.gsGetDBValue(oClientInfo, "MethodDesc", "tsEntityMethods", " EntityName LIKE " + Extensions.gs2Sql("%" + oSplitter[1] + "%") + "  and  MethodName LIKE " + Extensions.gs2Sql("%" + sTmp1 + "%"), Dictionary.gsTranslate(oClientInfo, oSplitter[1]), PublicEnums.wfEnumDataSources.wfDataSourceData);
 
              
 
@@ -191,13 +191,13 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
                 {
                     // sProgressTask is always empty here, so this LIKE pattern is '%%'; any lookup
                     // error is swallowed and the description stays empty.
-                    sDescription = DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", " ItemID LIKE '%" + sProgressTask + "%'", "", PublicEnums.wfEnumDataSources.DBSource);
+                    sDescription = DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", " ItemID LIKE '%" + sProgressTask + "%'", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 catch (Exception)
                 {
                 }
                 // A "-" separator is added only when the first lookup returned text.
-                sDescription +=(sDescription.bIsNotNullOrEmpty()?"-":"")+ DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", " ItemID LIKE " + Extensions.gs2Sql("%" + StringFunctions.Replace(sTaskName, "WorkPlace_", "", true) + "%"), "", PublicEnums.wfEnumDataSources.DBSource);
+                sDescription +=(sDescription.bIsNotNullOrEmpty()?"-":"")+ DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", " ItemID LIKE " + Extensions.gs2Sql("%" + StringFunctions.Replace(sTaskName, "WorkPlace_", "", true) + "%"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sDescription = Dictionary.gsTranslate(oClientInfo, "Arbeitsplatz:") + sDescription;
 
                 return sDescription;
@@ -209,7 +209,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
 
                 // Matches only top-level menu items (no parent) whose ID starts with the rest of
                 // the name.
-                sDescription = DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", " ItemParent IS Null AND ItemID LIKE " + Extensions.gs2Sql ( StringFunctions.Replace(sTaskName, "WorkPlaceIcon_", "", true) + "%" ), Dictionary.gsTranslate(oClientInfo, oSplitter[1]), PublicEnums.wfEnumDataSources.DBSource);
+                sDescription = DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", " ItemParent IS Null AND ItemID LIKE " + Extensions.gs2Sql ( StringFunctions.Replace(sTaskName, "WorkPlaceIcon_", "", true) + "%" ), Dictionary.gsTranslate(oClientInfo, oSplitter[1]), PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
 

@@ -59,7 +59,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
                 // installations, only the current user's row is selected.
                 if    (StringFunctions.LCase (StringFunctions.Left (sCurrentDB, 6))=="wfdata" && !SysOptions.get_bInhouse (oClientInfo.sAppName))  sWhereClauseDatabase = "UserInitials=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser);
                     
-                oRsUserNames = DataMethods.grsGetDBRecordset(oClientInfo, "UserInitials as Initials, UserName as ShowDesc", "tsDatabaseUsers", sWhereClauseDatabase, "", "UserName", PublicEnums.wfEnumDataSources.SysSource);
+                oRsUserNames = DataMethods.grsGetDBRecordset(oClientInfo, "UserInitials as Initials, UserName as ShowDesc", "tsDatabaseUsers", sWhereClauseDatabase, "", "UserName", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
               
                 // The first user overwrites any incoming sValues and sDescriptions; later entries
@@ -88,7 +88,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
                 sSpace = Dictionary.gsTranslate(oClientInfo, "Gr.") + ": ";
 
 
-                oRsUserGroups = DataMethods.grsGetDBRecordset(oClientInfo, "UserGroupInitials as Initials, UserGroupDesc as ShowDesc ", "tsUserGroups", "", "", "UserGroupDesc", PublicEnums.wfEnumDataSources.SysSource);
+                oRsUserGroups = DataMethods.grsGetDBRecordset(oClientInfo, "UserGroupInitials as Initials, UserGroupDesc as ShowDesc ", "tsUserGroups", "", "", "UserGroupDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
   
                 while (!oRsUserGroups.EOF)

@@ -42,7 +42,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
                 if (sDB.Left(6).LCase() == "wfdata" &&  SysOptions.get_bInhouse(oClientInfo.sAppName) == false)
                     sWhere = "UserInitials=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser);
 
-                oRs = DataMethods.grsGetDBRecordset(oClientInfo, "UserInitials as Initials, UserName as ShowDesc", "tsDataBaseUsers", sWhere, "", "UserName", PublicEnums.wfEnumDataSources.eSQL);
+                oRs = DataMethods.grsGetDBRecordset(oClientInfo, "UserInitials as Initials, UserName as ShowDesc", "tsDataBaseUsers", sWhere, "", "UserName", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (!oRs.EOF)
                 {
@@ -51,7 +51,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
 
                     // The Inactive flag comes from the data server. A user with no row there
                     // counts as active (default 0).
-                    lValue = DataMethods.glGetDBValue(oClientInfo, "Inactive", "tsUsers", "UserInitials=" + DataTools.gsStr2Sql(sInitials), 0, PublicEnums.wfEnumDataSources.eDataServer);
+                    lValue = DataMethods.glGetDBValue(oClientInfo, "Inactive", "tsUsers", "UserInitials=" + DataTools.gsStr2Sql(sInitials), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (lValue == 0)
                     {
@@ -82,7 +82,7 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
 
                 sPre = Dictionary.gsTranslate(oClientInfo, "Gr.") + @": ";
 
-                oRs = DataMethods.grsGetDBRecordset(oClientInfo, "UserGroupInitials as Initials, UserGroupDesc as ShowDesc ", "tsUserGroups", "InActive=0", "", "UserGroupDesc", PublicEnums.wfEnumDataSources.eSQL);
+                oRs = DataMethods.grsGetDBRecordset(oClientInfo, "UserGroupInitials as Initials, UserGroupDesc as ShowDesc ", "tsUserGroups", "InActive=0", "", "UserGroupDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (!oRs.EOF)
                 {

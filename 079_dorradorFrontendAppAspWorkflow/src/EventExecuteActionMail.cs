@@ -35,7 +35,7 @@ namespace dorrador.FrontendApp.AspWorkflow
             switch (sEntity)
             {
                 case "SalesOrders":
-                    orsRecord = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "AddressID,ContactID,RepresentativeID,DeliveryAddressID", "tdSalesOrders", "OrderID=@OrderID", new QueryParams("OrderID", lEntityRecordId), "", "", wfEnumDataSources.wfDBRecordset);
+                    orsRecord = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "AddressID,ContactID,RepresentativeID,DeliveryAddressID", "tdSalesOrders", "OrderID=@OrderID", new QueryParams("OrderID", lEntityRecordId), "", "", wfEnumDataSources.wfDataSourceData);
                     if (!orsRecord.EOF)
                     {
                         lAddressID = orsRecord[0].lValue;
@@ -46,7 +46,7 @@ namespace dorrador.FrontendApp.AspWorkflow
                     break;
 
                 case "PurchaseOrders":
-                    orsRecord = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "AddressID,ContactID,RepresentativeID", "tdPurchaseOrders", "OrderID=@OrderID", new QueryParams("OrderID", lEntityRecordId), "", "", wfEnumDataSources.wfDBRecordset);
+                    orsRecord = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "AddressID,ContactID,RepresentativeID", "tdPurchaseOrders", "OrderID=@OrderID", new QueryParams("OrderID", lEntityRecordId), "", "", wfEnumDataSources.wfDataSourceData);
                     if (!orsRecord.EOF)
                     {
                         lAddressID = orsRecord[0].lValue;
@@ -56,7 +56,7 @@ namespace dorrador.FrontendApp.AspWorkflow
                     break;
 
                 case "Customers":
-                    orsRecord = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "a.AddressID,c.Representative,a.AddrRepresentativeID", "tdCustomers c INNER JOIN tdAddresses a ON c.AddressID=a.AddressID", "CustomerID=@CustomerID", new QueryParams("CustomerID", lEntityRecordId), "", "", wfEnumDataSources.wfDBRecordset);
+                    orsRecord = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "a.AddressID,c.Representative,a.AddrRepresentativeID", "tdCustomers c INNER JOIN tdAddresses a ON c.AddressID=a.AddressID", "CustomerID=@CustomerID", new QueryParams("CustomerID", lEntityRecordId), "", "", wfEnumDataSources.wfDataSourceData);
                     if (!orsRecord.EOF)
                     {
                         lAddressID = orsRecord[0].lValue;
@@ -66,7 +66,7 @@ namespace dorrador.FrontendApp.AspWorkflow
                     break;
 
                 case "Addresses":
-                    orsRecord = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "a.AddressID,a.AddrRepresentativeID", "tdAddresses a", "AddressID=@AddressID", new QueryParams("AddressID", lEntityRecordId), "", "", wfEnumDataSources.wfDBRecordset);
+                    orsRecord = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "a.AddressID,a.AddrRepresentativeID", "tdAddresses a", "AddressID=@AddressID", new QueryParams("AddressID", lEntityRecordId), "", "", wfEnumDataSources.wfDataSourceData);
                     if (!orsRecord.EOF)
                     {
                         lAddressID = orsRecord[0].lValue;
@@ -147,9 +147,9 @@ namespace dorrador.FrontendApp.AspWorkflow
 
             // The sender comes from the template first and falls back to the current user's mail
             // address. With lTemplateID 0 the template lookup looks for MailTemplateID=0.
-            sEMailRecipientFrom = DataMethods.gsGetDBValue(oClientInfo, "MailTemplateFrom", "tdMailTemplates", "MailTemplateID=" + lTemplateID, "", wfEnumDataSources.wfDBRecordset);
+            sEMailRecipientFrom = DataMethods.gsGetDBValue(oClientInfo, "MailTemplateFrom", "tdMailTemplates", "MailTemplateID=" + lTemplateID, "", wfEnumDataSources.wfDataSourceData);
             if (sEMailRecipientFrom.bIsNullOrEmpty())
-                sEMailRecipientFrom = DataMethods.gsGetDBValue(oClientInfo, "UserEmail", "tsUsers", "UserInitials=" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), "", wfEnumDataSources.wfDBConfig);
+                sEMailRecipientFrom = DataMethods.gsGetDBValue(oClientInfo, "UserEmail", "tsUsers", "UserInitials=" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
 
             //Workflow ausführen prüfen ob E-Mail Absender vorhanden
             if (sEMailRecipientFrom.bIsNullOrEmpty())
@@ -166,7 +166,7 @@ namespace dorrador.FrontendApp.AspWorkflow
             string sCustomerContactResult = "";
             // Contact fields stay empty unless the template has CreateContact set. Empty values
             // are passed on to gbSaveMail either way.
-            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "CreateContact,ContactDesc,ContactResult,ContactTopic,ContactType", "tdMailTemplates", "MailTemplateID=" + lTemplateID, "", "", wfEnumDataSources.wfDBRecordset);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "CreateContact,ContactDesc,ContactResult,ContactTopic,ContactType", "tdMailTemplates", "MailTemplateID=" + lTemplateID, "", "", wfEnumDataSources.wfDataSourceData);
             if (!rs.EOF)
             {
                 if (rs["CreateContact"].bValue)
@@ -258,18 +258,18 @@ namespace dorrador.FrontendApp.AspWorkflow
             switch (sEntity)
             {
                 case "SalesOrders":
-                    rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "CustomerNumber,Matchcode,OrderNumber,OrderSumGross,OrderSum,CurrUnit,RepresentativeID,TaxSum", "tdSalesOrders", "OrderID=@OrderID",new QueryParams( "OrderID",lEntityRecordId), "", "",  wfEnumDataSources.wfDBRecordset);
+                    rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "CustomerNumber,Matchcode,OrderNumber,OrderSumGross,OrderSum,CurrUnit,RepresentativeID,TaxSum", "tdSalesOrders", "OrderID=@OrderID",new QueryParams( "OrderID",lEntityRecordId), "", "",  wfEnumDataSources.wfDataSourceData);
                     if (!rs.EOF)
                         sSubject = sSubject.Replace("$CustomerNumber$", rs["CustomerNumber"].sValue);
                     break;
                 case "PurchaseOrders":
-                    rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "SupplierNumber,Matchcode,OrderNumber,OrderSumGross,OrderSum,CurrUnit,RepresentativeID,TaxSum", "tdPurchaseOrders", "OrderID=@OrderID", new QueryParams("OrderID", lEntityRecordId), "", "", wfEnumDataSources.wfDBRecordset);
+                    rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "SupplierNumber,Matchcode,OrderNumber,OrderSumGross,OrderSum,CurrUnit,RepresentativeID,TaxSum", "tdPurchaseOrders", "OrderID=@OrderID", new QueryParams("OrderID", lEntityRecordId), "", "", wfEnumDataSources.wfDataSourceData);
                     if (!rs.EOF)
                         sSubject = sSubject.Replace("$SupplierNumber$", rs["SupplierNumber"].sValue);
                     break;
 
                 case "Customers":
-                    rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=@CustomerID", new QueryParams("CustomerID", lEntityRecordId), "", "", wfEnumDataSources.wfDBRecordset);
+                    rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=@CustomerID", new QueryParams("CustomerID", lEntityRecordId), "", "", wfEnumDataSources.wfDataSourceData);
                     if (!rs.EOF)
                         sSubject = sSubject.Replace("$CustomerNumber$", rs["CustomerNumber"].sValue);
                     break;
@@ -295,7 +295,7 @@ namespace dorrador.FrontendApp.AspWorkflow
                         // If there is no representative, $Representative$ stays in the text
                         // unreplaced.
                         if (rs["RepresentativeID"].lValue > 0)
-                            sSubject = sSubject.Replace("$Representative$", DataMethods.gsGetDBValue(oClientInfo, "a.Matchcode", "tdRepresentatives r INNER JOIN tdAddresses a on r.AddressID=a.AddressID", "RepresentativeID=" + rs["RepresentativeID"].lValue, "", wfEnumDataSources.wfDBRecordset));
+                            sSubject = sSubject.Replace("$Representative$", DataMethods.gsGetDBValue(oClientInfo, "a.Matchcode", "tdRepresentatives r INNER JOIN tdAddresses a on r.AddressID=a.AddressID", "RepresentativeID=" + rs["RepresentativeID"].lValue, "", wfEnumDataSources.wfDataSourceData));
                     }
 
                     sSubject = sSubject.Replace("$CurrUnit$", rs["CurrUnit"].sValue);
@@ -313,7 +313,7 @@ namespace dorrador.FrontendApp.AspWorkflow
 
             // The user name comes from the record database's user table. The fallback sender
             // address comes from the config database.
-            sSubject = sSubject.Replace("$CurrentUser$", DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsDatabaseUsers", "UserInitials=" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), "", wfEnumDataSources.wfDBRecordset));
+            sSubject = sSubject.Replace("$CurrentUser$", DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsDatabaseUsers", "UserInitials=" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), "", wfEnumDataSources.wfDataSourceData));
 
             DynamicObject oTempDynParam = new DynamicObject();
             oTempDynParam.set_Prop("Text", sSubject);
@@ -411,7 +411,7 @@ namespace dorrador.FrontendApp.AspWorkflow
                         oRecipient = new EMailAddress();
                         // Representatives are resolved to their own address record through
                         // tdRepresentatives. The entity's contact is not used.
-                        oRecipient.lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdRepresentatives", "RepresentativeID=" + lRepresentativeID, 0, wfEnumDataSources.wfDBRecordset);
+                        oRecipient.lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdRepresentatives", "RepresentativeID=" + lRepresentativeID, 0, wfEnumDataSources.wfDataSourceData);
                     }
                     break;
 
@@ -421,9 +421,9 @@ namespace dorrador.FrontendApp.AspWorkflow
                 case "OrderUserName":
                     int lAddressIDUser = 0;
                     if (sEntity == "SalesOrders" && lEntityRecordID > 0)
-                        lAddressIDUser = DataMethods.glGetDBValue(oClientInfo, "e.AddressID", "tdSalesOrders so INNER JOIN tdEmployees e on so.UserName=e.UserAccount", "OrderID=" + lEntityRecordID, 0, wfEnumDataSources.wfDBRecordset);
+                        lAddressIDUser = DataMethods.glGetDBValue(oClientInfo, "e.AddressID", "tdSalesOrders so INNER JOIN tdEmployees e on so.UserName=e.UserAccount", "OrderID=" + lEntityRecordID, 0, wfEnumDataSources.wfDataSourceData);
                     if (sEntity == "PurchaseOrders" && lEntityRecordID > 0)
-                        lAddressIDUser = DataMethods.glGetDBValue(oClientInfo, "e.AddressID", "tdPurchaseOrders po INNER JOIN tdEmployees e on po.UserName=e.UserAccount", "OrderID=" + lEntityRecordID, 0, wfEnumDataSources.wfDBRecordset);
+                        lAddressIDUser = DataMethods.glGetDBValue(oClientInfo, "e.AddressID", "tdPurchaseOrders po INNER JOIN tdEmployees e on po.UserName=e.UserAccount", "OrderID=" + lEntityRecordID, 0, wfEnumDataSources.wfDataSourceData);
 
                     if (lAddressIDUser > 0)
                     {
@@ -438,7 +438,7 @@ namespace dorrador.FrontendApp.AspWorkflow
                     if (sEntity == "SalesOrders" && lEntityRecordID > 0)
                     {
                         int lAddressIDEmployee = 0;
-                        lAddressIDEmployee = DataMethods.glGetDBValue(oClientInfo, "e.AddressID", "tdSalesOrders so INNER JOIN tdEmployees e on so.EmployeeID=e.EmployeeID", "OrderID=" + lEntityRecordID, 0, wfEnumDataSources.wfDBRecordset);
+                        lAddressIDEmployee = DataMethods.glGetDBValue(oClientInfo, "e.AddressID", "tdSalesOrders so INNER JOIN tdEmployees e on so.EmployeeID=e.EmployeeID", "OrderID=" + lEntityRecordID, 0, wfEnumDataSources.wfDataSourceData);
                         if (lAddressIDEmployee > 0)
                         {
                             oRecipient = new EMailAddress();
@@ -454,7 +454,7 @@ namespace dorrador.FrontendApp.AspWorkflow
                     if (lRepresentativeID2 > 0)
                     {
                         oRecipient = new EMailAddress();
-                        oRecipient.lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdRepresentatives", "RepresentativeID=" + lRepresentativeID2, 0, wfEnumDataSources.wfDBRecordset);
+                        oRecipient.lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdRepresentatives", "RepresentativeID=" + lRepresentativeID2, 0, wfEnumDataSources.wfDataSourceData);
                     }
                     break;
 

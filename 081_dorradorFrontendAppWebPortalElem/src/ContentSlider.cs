@@ -55,7 +55,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 			osHTML.bAppend("<ul style='padding: 0px; margin: 0px;' class=\"" + sClassesFunc + "\">");
 
 			// Children are read in ElementIndex order, which becomes the slide order.
-			RsElements = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, "ElementID", "tdWPElements", "ParentElement=" + lElementID, "", "ElementIndex", PublicEnums.wfEnumDataSources.wfDBConnection);
+			RsElements = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, "ElementID", "tdWPElements", "ParentElement=" + lElementID, "", "ElementIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!RsElements.EOF)
 			{
 				// Disallowed children are skipped without producing an empty list item.

@@ -70,7 +70,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             if (sFancyboxVersion == "0" || string.IsNullOrEmpty(sFancyboxVersion) )
             {
                 string sJQueryVersion = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo,
-                    "WPJ.IncludeDesc", "tdwpportals WP INNER JOIN tdWPPortalJQueryIncludes WPJ ON WPJ.IncludeID = WP.JQueryInclude", "PortalID=" + moPortalInfo.lPortalID, "", PublicEnums.wfEnumDataSources.wfDBConnection);
+                    "WPJ.IncludeDesc", "tdwpportals WP INNER JOIN tdWPPortalJQueryIncludes WPJ ON WPJ.IncludeID = WP.JQueryInclude", "PortalID=" + moPortalInfo.lPortalID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // This is a substring test on the joined list, so an empty description or e.g.
                 // "2.0" also selects 2.1.5.0.
@@ -88,7 +88,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             sDescriptionTemplate = Toolfunctions.gsGetElementText(moPortalInfo, mlElementID, "DescTemplate", false);
       
 		
-            Recordset rsImgList = DataMethods.grsGetDBRecordset(moPortalInfo.oClientInfo, "*", "tdWPPictureLists", "ElementID=" + lElementID, "", "OrderIndex", PublicEnums.wfEnumDataSources.wfDBConnection);
+            Recordset rsImgList = DataMethods.grsGetDBRecordset(moPortalInfo.oClientInfo, "*", "tdWPPictureLists", "ElementID=" + lElementID, "", "OrderIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The total count is used in captions as "current / total".
             int iCnt = rsImgList.RecordCount;
 

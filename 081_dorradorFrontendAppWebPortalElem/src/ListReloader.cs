@@ -44,7 +44,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 
 			// The list name is looked up before the ListID check, so this query runs even when
 			// ListID is 0.
-			sListElementName = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "ElementName", "tdWPElements", "ElementID=" + iListID,"", PublicEnums.wfEnumDataSources.wfDBConnection);
+			sListElementName = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "ElementName", "tdWPElements", "ElementID=" + iListID,"", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// Without a ListID nothing is rendered.
 			if (iListID == 0) return true;
 

@@ -44,7 +44,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 
 
             frsMenuEntries = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, "PageID,PageDesc,ShowInMenu,IsIntranetPage,CheckRights,ShowCondition,MenuAction",
-                                                   "tdWPPages", "ParentPage=" + lPageID, "", "PageIndex,PageID", PublicEnums.wfEnumDataSources.enuDataRead);
+                                                   "tdWPPages", "ParentPage=" + lPageID, "", "PageIndex,PageID", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!frsMenuEntries.EOF)
             {
@@ -100,7 +100,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             {
                 sPageDesc = Toolfunctions.gsGetPageText(moPortalInfo, lPageID, "PageDesc", false);
                 if (sPageDesc.bIsNullOrEmpty())
-                    sPageDesc = DataMethods.gsGetDBValue(oClientInfo, "PageDesc", "tdWPPages", "PageID=" + lPageID, "", PublicEnums.wfEnumDataSources.enuDataRead);
+                    sPageDesc = DataMethods.gsGetDBValue(oClientInfo, "PageDesc", "tdWPPages", "PageID=" + lPageID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
 

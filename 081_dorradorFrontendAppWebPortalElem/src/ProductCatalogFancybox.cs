@@ -93,7 +93,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 
             if (sFancyBoxVersion == "0" || String.IsNullOrEmpty(sFancyBoxVersion))
             {
-                string includeDesc = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "WPJ.IncludeDesc", "tdwpportals WP INNER JOIN tdWPPortalJQueryIncludes WPJ ON WPJ.IncludeID = WP.JQueryInclude", "PortalID=" + moPortalInfo.lPortalID, "", PublicEnums.wfEnumDataSources.enuDataRead);
+                string includeDesc = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "WPJ.IncludeDesc", "tdwpportals WP INNER JOIN tdWPPortalJQueryIncludes WPJ ON WPJ.IncludeID = WP.JQueryInclude", "PortalID=" + moPortalInfo.lPortalID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 String supportedVersions = "1.10.2;2.0.3";
                 // Contains is a substring test on the joined list, so an include description of
                 // "2.0" or "1.10" also matches, and so does an empty description.
@@ -203,7 +203,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                                                                         "d.DocumentID",
                                                                         sFrom,
                                                                         sWhere.gsClauseAnd("d.DocumentGroup=" + sDocumentGroupPreview.gs2Sql()),
-                                                                        "", "d.DocumentDate", PublicEnums.wfEnumDataSources.enuDataRead);
+                                                                        "", "d.DocumentDate", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (!oPreviewRS.EOF)
                     sMainImageURL = Toolfunctions.gsGetDocumentPortalPath(moPortalInfo, bSSL, oPreviewRS["DocumentID"].lValue, false, "", ref strDocumentType, "", bAbsolute);
@@ -221,7 +221,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 
             Recordset oImageRS = DataMethods.grsGetDBRecordset(moPortalInfo.oClientInfo,
                                                                 "d.DocumentID, d.DocumentDesc",
-                                                                sFrom, sWhere, "", "d.DocumentDate", PublicEnums.wfEnumDataSources.enuDataRead);
+                                                                sFrom, sWhere, "", "d.DocumentDate", PublicEnums.wfEnumDataSources.wfDataSourceData);
             Int32 iNumberOfImages = oImageRS.RecordCount;
 
             String strAltText = string.Empty;

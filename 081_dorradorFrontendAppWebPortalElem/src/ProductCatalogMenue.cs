@@ -86,7 +86,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             bCheckEmpty = oProps.get_bProp("CheckEmpty", false);
 
             // Catalog Approval auswerten
-            bUseApproval = DataMethods.gbGetDBValue(moPortalInfo.oClientInfo, "UseApprovals", "tdWPPortals", "PortalID=" + moPortalInfo.lPortalID.ToString(), false, PublicEnums.wfEnumDataSources.wfReadOnly);
+            bUseApproval = DataMethods.gbGetDBValue(moPortalInfo.oClientInfo, "UseApprovals", "tdWPPortals", "PortalID=" + moPortalInfo.lPortalID.ToString(), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (bUseApproval)
             {
                 // Produktkatalog Approval
@@ -253,10 +253,10 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             string sReturn;
 
             // von der Sprache lesen?
-            sReturn = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "CatalogDesc", "tdProductCatalogDesc", "CatalogID=" + lCatalogID.ToString() + " AND " + "Language=" + DataTools.gsStr2Sql(oPortalInfo.sLanguage), "", PublicEnums.wfEnumDataSources.wfReadOnly);
+            sReturn = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "CatalogDesc", "tdProductCatalogDesc", "CatalogID=" + lCatalogID.ToString() + " AND " + "Language=" + DataTools.gsStr2Sql(oPortalInfo.sLanguage), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Falls back to the catalog record's own description when no text exists for the
             // portal language.
-            if (string.IsNullOrEmpty(sReturn)) sReturn = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "CatalogDesc", "tdProductCatalogs", "CatalogID=" + lCatalogID.ToString(), "", PublicEnums.wfEnumDataSources.wfReadOnly);
+            if (string.IsNullOrEmpty(sReturn)) sReturn = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "CatalogDesc", "tdProductCatalogs", "CatalogID=" + lCatalogID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return sReturn;
 
@@ -299,7 +299,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 
             // Returns true only if at least one direct child passes the approval and, when
             // enabled, the non-empty product check.
-            return DataMethods.gbDBExists(oPortalInfo.oClientInfo, "XX.CatalogID", "tdProductCatalogs XX", sClause, PublicEnums.wfEnumDataSources.wfReadOnly);
+            return DataMethods.gbDBExists(oPortalInfo.oClientInfo, "XX.CatalogID", "tdProductCatalogs XX", sClause, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
 
@@ -316,7 +316,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             string sReturn;
             // first check page per tdProductCatalogWPPages          
 
-           int lPCatPageID = DataMethods.glGetDBValue(oPortalInfo.oClientInfo, "PageID", "tdProductCatalogWPPages", "PortalID=" + oPortalInfo.lPortalID.ToString() + " AND " + "CatalogID=" + lCatalogID.ToString(), 0, PublicEnums.wfEnumDataSources.wfReadOnly);
+           int lPCatPageID = DataMethods.glGetDBValue(oPortalInfo.oClientInfo, "PageID", "tdProductCatalogWPPages", "PortalID=" + oPortalInfo.lPortalID.ToString() + " AND " + "CatalogID=" + lCatalogID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // A page mapped explicitly to this catalog for this portal wins over the configured
             // target pages.
             if (lPCatPageID != 0)
@@ -352,7 +352,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 
             //  wir müssen erstmal den CatalogTree des Startknotens ermitteln
             if (lStartCatalogID != 0) sCatalogTree = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo,
-                 "CatalogTree", "tdProductCatalogs", "CatalogID=" + lStartCatalogID.ToString(), "", PublicEnums.wfEnumDataSources.wfReadOnly);
+                 "CatalogTree", "tdProductCatalogs", "CatalogID=" + lStartCatalogID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             string sCatalogAssignClause = ShopFunctions.gsGetCatalogAssignClause(oPortalInfo);
 
@@ -362,7 +362,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             {
                 int lPortalCustomerID = ProductFunctions.glGetTemplateCustomer(oPortalInfo);
 
-                string sCustomerGroup = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "CustomerGroup", "tdCustomers", "CustomerID=" + lPortalCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.wfReadOnly);
+                string sCustomerGroup = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "CustomerGroup", "tdCustomers", "CustomerID=" + lPortalCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // Products not requiring permission always count; those with RequiresPermission -1
                 // count only if approved for the portal's template customer or that customer's
@@ -435,7 +435,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             {
                 int lPortalCustomerID = ProductFunctions.glGetTemplateCustomer(oPortalInfo);
 
-                string sCustomerGroup = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "CustomerGroup", "tdCustomers", "CustomerID=" + lPortalCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.wfReadOnly);
+                string sCustomerGroup = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "CustomerGroup", "tdCustomers", "CustomerID=" + lPortalCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 sCheckAnyProductClause = "((tdWebshopProducts.RequiresPermission = 0) OR (tdWebshopProducts.RequiresPermission = -1 AND ";
                 sCheckAnyProductClause += "((tdWebshopProducts.ProductID IN (SELECT CA.ProductID from tdWebShopProductApprovals CA WHERE CA.ProductID = tdWebshopProducts.ProductID AND (CA.CustomerID = " + lPortalCustomerID.ToString() + " OR CA.CustomerGroupName = " + sCustomerGroup.gs2Sql() + "))))))";

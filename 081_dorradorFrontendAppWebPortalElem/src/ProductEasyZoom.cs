@@ -70,7 +70,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                 {
                     // A VariantID from the request is only accepted when it belongs to the current
                     // product; otherwise variant images are not loaded at all.
-                    if (!dorrador.Sys.Data.DataMethods.gbDBExists(this.moPortalInfo.oClientInfo, "1", "tdProductVariants", "VariantID=" + lViewID + " AND ProductID=" + lProductID, Sys.Data.PublicEnums.wfEnumDataSources.eMssqlNativeClient11))
+                    if (!dorrador.Sys.Data.DataMethods.gbDBExists(this.moPortalInfo.oClientInfo, "1", "tdProductVariants", "VariantID=" + lViewID + " AND ProductID=" + lProductID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                         lViewID = 0;
 
                 }
@@ -115,7 +115,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                 // Ordering by IsMainPicture decides which variant image comes first, and so which
                 // one becomes the main picture when only variant images are shown.
                 sOrder = "R.IsMainPicture";
-                rsData = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(this.moPortalInfo.oClientInfo, sSelect, sTable, sClause, string.Empty, sOrder, Sys.Data.PublicEnums.wfEnumDataSources.eMssqlNativeClient11);
+                rsData = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(this.moPortalInfo.oClientInfo, sSelect, sTable, sClause, string.Empty, sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             // WithVariantImages 0 reads only product images; 2 reads product images even when
@@ -135,7 +135,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                 sClause = sClause.gsClauseAnd("ISNULL(D.PrivateDocID, 0) <= 0 ");
                 sClause = sClause.gsClauseAnd(sClause2Images);
                 sOrder = "WSPD.PosID";
-                rs2 = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(this.moPortalInfo.oClientInfo, sSelect, sTable, sClause, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.eMssqlNativeClient11);
+                rs2 = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(this.moPortalInfo.oClientInfo, sSelect, sTable, sClause, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             // Product images (rs2) are added before variant images (rsData), so with mode 2 the
             // first product image becomes the main picture and variant images follow in the

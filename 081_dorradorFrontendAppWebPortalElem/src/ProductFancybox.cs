@@ -99,7 +99,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             if (sFancyBoxVersion == "0" || string.IsNullOrEmpty(sFancyBoxVersion))
             {
                 string IncludeDesc = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "WPJ.IncludeDesc", "tdwpportals WP INNER JOIN tdWPPortalJQueryIncludes WPJ ON WPJ.IncludeID = WP.JQueryInclude",
-                                    "PortalID=" + moPortalInfo.lPortalID, "", PublicEnums.wfEnumDataSources.gnDBSource_Default);
+                                    "PortalID=" + moPortalInfo.lPortalID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // The test is a substring check on the literal "1.10.2;2.0.3", so IncludeDesc must
                 // be one of those two exact texts, or a fragment of them, to select the newer
                 // lightbox; any other include falls through to the older one.
@@ -156,7 +156,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                 lVariantID = Toolfunctions.glGetWebPortalParam(moPortalInfo, "VariantID");
                 // A variant id that does not belong to this product is turned into -1, which makes
                 // the document query fall back to product images.
-                if (!DataMethods.gbDBExists(moPortalInfo.oClientInfo, "VariantID", "tdProductVariants", "VariantID=" + lVariantID + " AND ProductID=" + lProductID, PublicEnums.wfEnumDataSources.gnDBSource_Default))
+                if (!DataMethods.gbDBExists(moPortalInfo.oClientInfo, "VariantID", "tdProductVariants", "VariantID=" + lVariantID + " AND ProductID=" + lProductID, PublicEnums.wfEnumDataSources.wfDataSourceData))
                     lVariantID = -1;
             }
             // Handlers of the before-event may replace both ids; the values read back afterwards
@@ -253,7 +253,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             if (bRespectImageDetailSetting && !string.IsNullOrEmpty(sImageSizePreview + sImageSizeGalery + sImageSizeFancy))
             {
                 string sProductImageFilter = "MainDocumentID IN (SELECT tdWebShopProductDocuments.DocumentID FROM tdWebShopProductDocuments WHERE tdWebShopProductDocuments.PRoductID=" + lProductID + " AND Detail=-1)";
-                Recordset rsWSPI = DataMethods.grsGetDBRecordset(moPortalInfo.oClientInfo, "MainDocumentID, ImageDocumentID, ImageSizeName", "tdWebShopProductImages", sProductImageFilter, "", "", PublicEnums.wfEnumDataSources.gnDBSource_Default);
+                Recordset rsWSPI = DataMethods.grsGetDBRecordset(moPortalInfo.oClientInfo, "MainDocumentID, ImageDocumentID, ImageSizeName", "tdWebShopProductImages", sProductImageFilter, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 ImageSizeDict = rsWSPI.goDynObjectList();
             }
             // A separate preview group supplies the main picture from its first record; if that
@@ -295,7 +295,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                 // With ForceAltText the product name is read once per image and handed on as the
                 // replacement alt text.
                 if (bForceAltText)
-                    sAlt = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "Name1", "tdProducts", "ProductID=" + lProductID, "", PublicEnums.wfEnumDataSources.gnDBSource_Default);
+                    sAlt = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "Name1", "tdProducts", "ProductID=" + lProductID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 sAlt = Toolfunctions.gsGetDocumentAltText(moPortalInfo, bigDocPos, moPortalInfo.sLanguage, forceAltText: bForceAltText, altReplacment: sAlt);
 
@@ -524,7 +524,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                         // point, before any detail-setting join is added.
                         if (DataMethods.gbDBExists(moPortalInfo.oClientInfo, "d.DocumentID", sJoins.ToString(),
                                                 sFilter + " AND dr.ReferenceID=" + lVariantID + " AND drt.TypeID= 38 ",
-                                                PublicEnums.wfEnumDataSources.gnDBSource_Default))
+                                                PublicEnums.wfEnumDataSources.wfDataSourceData))
                             sFilter.Append(" AND dr.ReferenceID=" + lVariantID + " AND drt.TypeID= 38 ");
                         else
                         {
@@ -560,7 +560,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                 sFilter.Append(" AND d.DocumentGroup=" + DataTools.gsStr2Sql(sDocumentGroup));
 
             rs = DataMethods.grsGetDBRecordset(moPortalInfo.oClientInfo, "d.DocumentID, d.DocumentDesc, drt.TypeID", sJoins.ToString(), sFilter.ToString(),
-                                                "", sSort.ToString(), PublicEnums.wfEnumDataSources.gnDBSource_Default);
+                                                "", sSort.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData);
             return rs;
         }
 

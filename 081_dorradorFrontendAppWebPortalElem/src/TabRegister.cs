@@ -32,7 +32,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 
             // The third column is a placeholder set to 0 for every row and used below as a per-row
             // "allowed" flag, so the permission check runs only once per tab.
-            frsTabs = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, "e.ElementID,e.ElementName, 0 as IsAllowed", "tdWPElements e", "ParentElement=" + this.mlElementID, "", "ElementIndex", PublicEnums.wfEnumDataSources.wfDBConnection);
+            frsTabs = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, "e.ElementID,e.ElementName, 0 as IsAllowed", "tdWPElements e", "ParentElement=" + this.mlElementID, "", "ElementIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!frsTabs.EOF)
             {
                 if (gbElementIsAllowed(moPortalInfo, frsTabs[0].lValue))

@@ -93,7 +93,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 			{
 				return;
 			}
-			sIDShowElement = dorrador.Sys.Data.DataMethods.gsGetDBValuePQ(this.moPortalInfo.oClientInfo, "ElementName", "tdWPElements", "ElementID=@ElementID", new QueryParams("ElementID", lElementID), "", PublicEnums.wfEnumDataSources.wfDBConnection);
+			sIDShowElement = dorrador.Sys.Data.DataMethods.gsGetDBValuePQ(this.moPortalInfo.oClientInfo, "ElementName", "tdWPElements", "ElementID=@ElementID", new QueryParams("ElementID", lElementID), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			sClass = this.oProps.get_sProp("WPFormatImgExt", "");
 			if (string.IsNullOrEmpty(sClass))
 			{

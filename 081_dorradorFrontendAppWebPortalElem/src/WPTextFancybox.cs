@@ -95,7 +95,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 				string sSetVersion = DataMethods.gsGetDBValue(this.moPortalInfo.oClientInfo,
 					"WPJ.IncludeDesc",
 					"tdwpportals WP INNER JOIN tdWPPortalJQueryIncludes WPJ ON WPJ.IncludeID = WP.JQueryInclude",
-					"PortalID=" + this.moPortalInfo.lPortalID.ToString(),"",PublicEnums.wfEnumDataSources.wfDBConnection);
+					"PortalID=" + this.moPortalInfo.lPortalID.ToString(),"",PublicEnums.wfEnumDataSources.wfDataSourceData);
 				// Contains checks whether sSetVersion is a substring of the list, so an empty
 				// result also matches and selects 2.1.5.0.
 				if (("1.10.2;2.0.3").Contains(sSetVersion))
@@ -202,14 +202,14 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 				string sPreview;
 				dorrador.Sys.Data.Recordset rsPreview;
 				sPreview = sBaseWhere.gsClauseAnd("d.DocumentGroup=" + sDocGroupPreview.gs2Sql());
-				rsPreview = DataMethods.grsGetDBRecordset(this.moPortalInfo.oClientInfo, "d.documentid, d.documentdesc", sSqlFrom, sPreview, "", "td.PosIndex", PublicEnums.wfEnumDataSources.wfDBConnection);
+				rsPreview = DataMethods.grsGetDBRecordset(this.moPortalInfo.oClientInfo, "d.documentid, d.documentdesc", sSqlFrom, sPreview, "", "td.PosIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (!rsPreview.EOF)
 				{
 					sImgPath = dorrador.FrontendApp.WebPortal.Base.Toolfunctions.gsGetDocumentPortalPath(this.moPortalInfo, bSSL, rsPreview["DocumentID"].lValue, false, "", ref sLinkedDocVersion, "", bForceSecure);
 				}
 			}
 
-			rsImages = DataMethods.grsGetDBRecordset(this.moPortalInfo.oClientInfo, "d.DocumentID, d.DocumentDesc", sSqlFrom, sWhere, "", "td.PosIndex", PublicEnums.wfEnumDataSources.wfDBConnection);
+			rsImages = DataMethods.grsGetDBRecordset(this.moPortalInfo.oClientInfo, "d.DocumentID, d.DocumentDesc", sSqlFrom, sWhere, "", "td.PosIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			string sImgAltText = string.Empty;
 			int lImageTot = rsImages.RecordCount;
 			while (!rsImages.EOF)

@@ -105,9 +105,9 @@ namespace dorrador.FrontendApp.WebPortal.Elements.Shop
             if(this.oProps.get_bProp("PrefillEMailFromLoggedInUser", false) && this.moPortalInfo.oLogInInfo.bLoggedIn)
             {
                 if (this.moPortalInfo.oLogInInfo.lContactID > 0)
-                    sEMailValue = gsGetDBValue(oClientInfo, "EMail", "tdContacts", "ContactID=" + this.moPortalInfo.oLogInInfo.lContactID.ToString(), "", PublicEnums.wfEnumDataSources.LiveData);
+                    sEMailValue = gsGetDBValue(oClientInfo, "EMail", "tdContacts", "ContactID=" + this.moPortalInfo.oLogInInfo.lContactID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 else
-                    sEMailValue = gsGetDBValue(oClientInfo, "EMail", "tdAddresses", "AddressID=" + this.moPortalInfo.oLogInInfo.lAddressID.ToString(), "", PublicEnums.wfEnumDataSources.LiveData);
+                    sEMailValue = gsGetDBValue(oClientInfo, "EMail", "tdAddresses", "AddressID=" + this.moPortalInfo.oLogInInfo.lAddressID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             osHTML.bAppend("<input type=\"email\" name=\"EMailAddress\" autocomplete=\"off\"");

@@ -77,7 +77,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.Shop
             lCurrentShopID = ShopFunctions.glGetCurrentShopID(this.moPortalInfo);
 
             // hole PriceListID für die OldPrice
-            lPriceListID = DataMethods.glGetDBValue(this.moPortalInfo.oClientInfo, "OldPriceListID", "tdWPShops", "ShopID=" + lCurrentShopID, 0, PublicEnums.wfEnumDataSources.LiveData);
+            lPriceListID = DataMethods.glGetDBValue(this.moPortalInfo.oClientInfo, "OldPriceListID", "tdWPShops", "ShopID=" + lCurrentShopID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             lProductID = WPToolFunc.glGetWebPortalParam(this.moPortalInfo, "ProductID");
             if (bWithVariants)
@@ -93,7 +93,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.Shop
             {
                 string sCurrUnit = ShoppingCartFunctions.gsGetCurrUnit(this.moPortalInfo);
                 if (!string.IsNullOrEmpty(sCurrUnit))
-                    lDecimals = DataMethods.glGetDBValue(this.moPortalInfo.oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + sCurrUnit.gs2Sql(), 0, PublicEnums.wfEnumDataSources.LiveData);
+                    lDecimals = DataMethods.glGetDBValue(this.moPortalInfo.oClientInfo, "CurrDecimals", "tdCurrencies", "CurrUnit=" + sCurrUnit.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
 

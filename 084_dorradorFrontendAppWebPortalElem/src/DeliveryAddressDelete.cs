@@ -90,7 +90,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 			// Zuordnung vorhanden?
 			string sWhere = "AddressID=" + moPortalInfo.oLogInInfo.lAddressID.ToString() + " AND DeliveryAddressID=" + lAddressID.ToString();
 
-			if (!DataMethods.gbDBExists(oClientInfo, "AddressID", "tdDeliveryAddresses", sWhere, wfEnumDataSources.wfEDS_GENERAL))
+			if (!DataMethods.gbDBExists(oClientInfo, "AddressID", "tdDeliveryAddresses", sWhere, wfEnumDataSources.wfDataSourceData))
 			{
 				string sErrMsg = Dictionary.gsTranslateUserLanguage(oClientInfo, "Diese Adresse ist nicht zugeordnet", moPortalInfo.sLanguage);
 				oClientInfo.oErrors.bAdd(sErrMsg);
@@ -101,7 +101,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 
 			// Prüfen ob die Addresse zum loginUser als Standard gesetzt wurde.
 			// Falls ja NULL in DefaultShipmentAddress oder DefaultPaymentAddress setzen, damit die Adresse gelöscht werden kann.
-			if (DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "DefaultShipmentAddress=" + (lAddressID).ToString(), wfEnumDataSources.wfEDS_GENERAL))
+			if (DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "DefaultShipmentAddress=" + (lAddressID).ToString(), wfEnumDataSources.wfDataSourceData))
 			{
 				if (bDefaultAddresses)
 				{
@@ -113,7 +113,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 				DataMethods2.glDBUpdate(oClientInfo, "tdCustomers", "DefaultShipmentAddress=NULL", "DefaultShipmentAddress=" + (lAddressID).ToString());
 			}
 
-			if (DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "DefaultPaymentAddress=" + (lAddressID).ToString(), wfEnumDataSources.wfEDS_GENERAL))
+			if (DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "DefaultPaymentAddress=" + (lAddressID).ToString(), wfEnumDataSources.wfDataSourceData))
 			{
 				if (bDefaultAddresses)
 				{

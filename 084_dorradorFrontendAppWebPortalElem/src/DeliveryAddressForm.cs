@@ -102,7 +102,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 				bool bLinked = moPortalInfo.oLogInInfo.lAddressID != 0 &&
 					DataMethods.gbDBExists(oClientInfo, "AddressID", "tdDeliveryAddresses",
 						"AddressID=" + moPortalInfo.oLogInInfo.lAddressID.ToString() + " AND DeliveryAddressID=" + lAddressID.ToString(),
-						wfEnumDataSources.wfEDS_GENERAL);
+						wfEnumDataSources.wfDataSourceData);
 
 				if (lAddressID != lCartAddressID && !bLinked)
 				{
@@ -134,7 +134,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 						if (sMsg.bIsNullOrEmpty())
 						{
 							sMsg = Dictionary.gsTranslateUserLanguage(oClientInfo, "Bitte geben Sie einen Wert für das Feld $1 an.", moPortalInfo.sLanguage);
-							string sDBFieldDesc = DataMethods.gsGetDBValue(oClientInfo, "FieldDesc", "tdWPDataSourceFields", "DataSourceName='Addresses' AND FieldName=" + DataTools.gsStr2Sql(sField), "", wfEnumDataSources.wfEDS_GENERAL);
+							string sDBFieldDesc = DataMethods.gsGetDBValue(oClientInfo, "FieldDesc", "tdWPDataSourceFields", "DataSourceName='Addresses' AND FieldName=" + DataTools.gsStr2Sql(sField), "", wfEnumDataSources.wfDataSourceData);
 							sDBFieldDesc = Dictionary.gsTranslateUserLanguage(oClientInfo, sDBFieldDesc, moPortalInfo.sLanguage);
 							sMsg = dorrador.Sys.Tools.StringFunctions.Replace(sMsg, "$1", sDBFieldDesc, true);
 						}
@@ -151,7 +151,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 							if (sMsg.bIsNullOrEmpty())
 							{
 								sMsg = Dictionary.gsTranslateUserLanguage(oClientInfo, "Bitte geben Sie im Feld $1 mindestens $2 Zeichen an.", moPortalInfo.sLanguage);
-								string sDBFieldDesc = DataMethods.gsGetDBValue(oClientInfo, "FieldDesc", "tdWPDataSourceFields", "DataSourceName='Addresses' AND FieldName=" + DataTools.gsStr2Sql(sField), "", wfEnumDataSources.wfEDS_GENERAL);
+								string sDBFieldDesc = DataMethods.gsGetDBValue(oClientInfo, "FieldDesc", "tdWPDataSourceFields", "DataSourceName='Addresses' AND FieldName=" + DataTools.gsStr2Sql(sField), "", wfEnumDataSources.wfDataSourceData);
 								sDBFieldDesc = Dictionary.gsTranslateUserLanguage(oClientInfo, sDBFieldDesc, moPortalInfo.sLanguage);
 								sMsg = dorrador.Sys.Tools.StringFunctions.Replace(sMsg, "$1", sDBFieldDesc, true);
 								sMsg = dorrador.Sys.Tools.StringFunctions.Replace(sMsg, "$2", nMinLen, true);
@@ -198,9 +198,9 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 			{
 				// definierte Tabellenspalten prüfen
 				string sFieldValue = oValues.get_sProp("EMail", "");
-				if (DataMethods.gbDBExists(oClientInfo, "AddressID", "tdAddresses", "EMail=" + sFieldValue.gs2Sql(), wfEnumDataSources.wfEDS_GENERAL))
+				if (DataMethods.gbDBExists(oClientInfo, "AddressID", "tdAddresses", "EMail=" + sFieldValue.gs2Sql(), wfEnumDataSources.wfDataSourceData))
 					bDoubleCheck = true;
-				else if (DataMethods.gbDBExists(oClientInfo, "ContactID", "tdContacts", "EMail=" + sFieldValue.gs2Sql(), wfEnumDataSources.wfEDS_GENERAL))
+				else if (DataMethods.gbDBExists(oClientInfo, "ContactID", "tdContacts", "EMail=" + sFieldValue.gs2Sql(), wfEnumDataSources.wfDataSourceData))
 					bDoubleCheck = true;
 			}
 			else if (lDoubleCheck == 2)
@@ -230,7 +230,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 			if (lAddressID == 0)
 			{
 				// Insert
-				Recordset rsInsert = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAddresses", "1=2", "", "", wfEnumDataSources.wfEDS_GENERAL);
+				Recordset rsInsert = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAddresses", "1=2", "", "", wfEnumDataSources.wfDataSourceData);
 
 				bSaved = DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oValues, rsInsert, "AddressID", ref sFields, ref sValues);
 				if (bSaved)
@@ -269,7 +269,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 				// Update
 				string sWhere = "";
 				Recordset rsEdit = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAddresses", "AddressID=" + lAddressID.ToString(),
-										 "", "", wfEnumDataSources.wfEDS_GENERAL);
+										 "", "", wfEnumDataSources.wfDataSourceData);
 
 				bSaved = DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oValues, rsEdit, "AddressID", ref sWhere);
 				if (bSaved && sWhere.bIsNotNullOrEmpty())
@@ -326,7 +326,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 						 " AND LinkType=" + base.oProps.get_lProp("CreateDeliveryAddressType", 0).ToString();
 
 				// Prüfe ob es schon einen Link gibt
-				if (!DataMethods.gbDBExists(oClientInfo, "AddressID", "tdDeliveryAddresses", sWhere, wfEnumDataSources.wfEDS_GENERAL))
+				if (!DataMethods.gbDBExists(oClientInfo, "AddressID", "tdDeliveryAddresses", sWhere, wfEnumDataSources.wfDataSourceData))
 				{
 					sSql = "INSERT INTO tdDeliveryAddresses(AddressID,DeliveryAddressID,LinkType) VALUES (" +
 						   lAddressId.ToString() + ", " +

@@ -138,7 +138,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                 // element, and after the '|' the catalog ID. Otherwise the checkbox is not
                 // restored as checked. Entity 2000 matches the FilterEntity set on new containers
                 // and the FilterTypeInfo written below.
-                Boolean bDefaultChecked = DataMethods.gbDBExists(moPortalInfo.oClientInfo, "*", "tsClientValues", "ClientID=" + moPortalInfo.oClientInfo.sClientID.gs2Sql() + " AND ValueName='WebPortalParams_FilterTreeValue_2000_" + lFilterTreeContainerInfo.ToString() + "_" + lFilterTreeContainerGroupInfo.ToString() + "_" + lElementID.ToString() + "|" + frsCatalogs[0].lValue.ToString() + "'", PublicEnums.wfEnumDataSources.wfMSSQLPortalClient);
+                Boolean bDefaultChecked = DataMethods.gbDBExists(moPortalInfo.oClientInfo, "*", "tsClientValues", "ClientID=" + moPortalInfo.oClientInfo.sClientID.gs2Sql() + " AND ValueName='WebPortalParams_FilterTreeValue_2000_" + lFilterTreeContainerInfo.ToString() + "_" + lFilterTreeContainerGroupInfo.ToString() + "_" + lElementID.ToString() + "|" + frsCatalogs[0].lValue.ToString() + "'", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
                 osHTML.bAppend("<input type=\"checkbox\" id=\"" + sElementName + "\" ");
@@ -422,8 +422,8 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 
             // Only rows of the current visitor's ClientID are deleted. Checkbox values and range
             // values are removed in two separate deletes.
-            DataMethods2.glDBDelete(moPortalInfo.oClientInfo, "tsClientValues", "ClientID=" + moPortalInfo.oClientInfo.sClientID.gs2Sql() + " AND " + sFilterClauseTreeValue, PublicEnums.wfEnumDataSources.wfMSSQLPortalClient);
-            DataMethods2.glDBDelete(moPortalInfo.oClientInfo, "tsClientValues", "ClientID=" + moPortalInfo.oClientInfo.sClientID.gs2Sql() + " AND " + sFilterClauseElementValue, PublicEnums.wfEnumDataSources.wfMSSQLPortalClient);
+            DataMethods2.glDBDelete(moPortalInfo.oClientInfo, "tsClientValues", "ClientID=" + moPortalInfo.oClientInfo.sClientID.gs2Sql() + " AND " + sFilterClauseTreeValue, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            DataMethods2.glDBDelete(moPortalInfo.oClientInfo, "tsClientValues", "ClientID=" + moPortalInfo.oClientInfo.sClientID.gs2Sql() + " AND " + sFilterClauseElementValue, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
         }
 
@@ -481,7 +481,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
             bChecked = false;
             // The second field of FilterTypeInfo is the entity in the value name. For example,
             // "CHECKLIST;2000;;0" yields 2000. Without a ';' the box always starts unchecked.
-            if (!string.IsNullOrEmpty(sFilterTypeInfo) && sFilterTypeInfo.Contains(";")) bChecked = DataMethods.gbDBExists(moPortalInfo.oClientInfo, "*", "tsClientValues", "ClientID=" + moPortalInfo.oClientInfo.sClientID.gs2Sql() + " AND ValueName='WebPortalParams_FilterTreeValue_" + sFilterTypeInfo.Split(';')[1] + "_" + lFilterTreeContainerInfo.ToString() + "_" + lFilterTreeContainerGroupInfo.ToString() + "_" + lElementID.ToString() + "'", PublicEnums.wfEnumDataSources.wfMSSQLPortalClient);
+            if (!string.IsNullOrEmpty(sFilterTypeInfo) && sFilterTypeInfo.Contains(";")) bChecked = DataMethods.gbDBExists(moPortalInfo.oClientInfo, "*", "tsClientValues", "ClientID=" + moPortalInfo.oClientInfo.sClientID.gs2Sql() + " AND ValueName='WebPortalParams_FilterTreeValue_" + sFilterTypeInfo.Split(';')[1] + "_" + lFilterTreeContainerInfo.ToString() + "_" + lFilterTreeContainerGroupInfo.ToString() + "_" + lElementID.ToString() + "'", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
             //Checkbox

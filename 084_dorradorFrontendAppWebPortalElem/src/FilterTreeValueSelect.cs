@@ -91,13 +91,13 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
               {
                 rsLists = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, "ListValue,ListValue", "tdAttributesLists",
                                                      "AttributeName=" + lValue.gs2Sql(), "",
-                                                     "", PublicEnums.wfEnumDataSources.E_WhatSql);
+                                                     "", PublicEnums.wfEnumDataSources.wfDataSourceData);
               }
               else
               {
                 rsLists = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, "ValueID,ValueDesc", "tdDimensionValues",
                                                      "IsExpired = 0 AND DimensionID=" + lValue.gs2Sql(), "",
-                                                     "", PublicEnums.wfEnumDataSources.E_WhatSql);
+                                                     "", PublicEnums.wfEnumDataSources.wfDataSourceData);
               }
 
 

@@ -73,7 +73,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                         "ClientID=" + moPortalInfo.oClientInfo.sClientID.gs2Sql()
                         + " AND ValueName='WebPortalParams_FilterTreeValue_" + aoFilter.Split(';')[1]
                         + "_" + lFilterType.ToString() + "_" + lFilterPos.ToString() + "_" + lElementID.ToString()
-                        + "'", PublicEnums.wfEnumDataSources.E_ClientDataBase);
+                        + "'", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
         if (!string.IsNullOrEmpty(sSymbolPath))
           sSymbolPath = Toolfunctions.gsGetImagePath(moPortalInfo, true, false) + "/" + sSymbolPath;

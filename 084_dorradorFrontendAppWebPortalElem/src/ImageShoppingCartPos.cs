@@ -53,7 +53,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
         "PosID=" + lPosID.ToString(),
         "",
         "",
-        PublicEnums.wfEnumDataSources.E_WhatSql);
+        PublicEnums.wfEnumDataSources.wfDataSourceData);
 
       if (rsQuery.EOF)
         return false;
@@ -78,7 +78,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
           sWhere = sWhere.gsClauseAnd("DR.ReferenceID=" + lVariantID.ToString());
           sOrderby = "IsMainPicture";
           rsDocument = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, sColumns, sTables, sWhere, "",
-                                                                   sOrderby, PublicEnums.wfEnumDataSources.E_WhatSql);
+                                                                   sOrderby, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
       }
 
@@ -94,7 +94,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
         sWhere = sWhere.gsClauseAnd("WSPD.Master=-1");
         sOrderby = "WSPD.PosID";
         rsDocument = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, sColumns, sTables, sWhere, "",
-                                                                 sOrderby, PublicEnums.wfEnumDataSources.E_WhatSql);
+                                                                 sOrderby, PublicEnums.wfEnumDataSources.wfDataSourceData);
       }
 
       if (rsDocument != null && !rsDocument.EOF)
@@ -117,11 +117,11 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
       {
         sAltText = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "AltText", "tdWPDocumentAltTexts",
                  "DocumentID=" + lDocumentID.ToString() + " AND LanguageID=" + moPortalInfo.sLanguage.gs2Sql(), "",
-                 PublicEnums.wfEnumDataSources.E_WhatSql);
+                 PublicEnums.wfEnumDataSources.wfDataSourceData);
         if (string.IsNullOrEmpty(sAltText) & bForceAltText)
           sAltText = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "Name1", "tdProducts",
                                                                  "ProductID=" + lProductID.ToString(), "",
-                                                                 PublicEnums.wfEnumDataSources.E_WhatSql);
+                                                                 PublicEnums.wfEnumDataSources.wfDataSourceData);
       }
 
       if (string.IsNullOrEmpty(sImageUrl) &&  !string.IsNullOrEmpty(sFallbackImage))

@@ -85,33 +85,33 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 
 
       rsPos = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, sIDs, sTables, sWhere, "", "",
-                                                 PublicEnums.wfEnumDataSources.E_WhatSql);
+                                                 PublicEnums.wfEnumDataSources.wfDataSourceData);
 
       while (!rsPos.EOF)
       {
         lProductID = rsPos[0].lValue;
         lVariantID = rsPos[1].lValue;
 
-        if (DataMethods.gbDBExists(moPortalInfo.oClientInfo, "ProductID", "tdSalesOrderPos", "(ProductID IN (SELECT  ShipmentCondProductID from tdShipmentConditions) OR ProductID IN (SELECT PaymentCondProductID from tdPaymentConditions ) OR ProductID IN (SELECT ProductID from tdCoupons))  and OrderPosID= " + rsPos[3].lValue.ToString(), PublicEnums.wfEnumDataSources.E_WhatSql))
+        if (DataMethods.gbDBExists(moPortalInfo.oClientInfo, "ProductID", "tdSalesOrderPos", "(ProductID IN (SELECT  ShipmentCondProductID from tdShipmentConditions) OR ProductID IN (SELECT PaymentCondProductID from tdPaymentConditions ) OR ProductID IN (SELECT ProductID from tdCoupons))  and OrderPosID= " + rsPos[3].lValue.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
         {
           rsPos.MoveNext();
           continue;
         }
 
-        if (!(DataMethods.gbDBExists(moPortalInfo.oClientInfo, "1", "tdProducts P INNER JOIN tdWebShopProducts WP ON WP.ProductID = P.ProductID", "P.ProductID=" + lProductID.ToString() + " AND WP.HideProduct <> -1 AND P.InActive <> -1", PublicEnums.wfEnumDataSources.E_WhatSql)))
+        if (!(DataMethods.gbDBExists(moPortalInfo.oClientInfo, "1", "tdProducts P INNER JOIN tdWebShopProducts WP ON WP.ProductID = P.ProductID", "P.ProductID=" + lProductID.ToString() + " AND WP.HideProduct <> -1 AND P.InActive <> -1", PublicEnums.wfEnumDataSources.wfDataSourceData)))
         {
           rsPos.MoveNext();
           continue;
         }
 
-        if (DataMethods.gbDBExists(moPortalInfo.oClientInfo, "1", "tdProductStates S INNER JOIN tdProducts P ON P.ProductState=S.StateID", "P.ProductID=" + lProductID.ToString() + " AND S.WebPortalLock =-1", PublicEnums.wfEnumDataSources.E_WhatSql))
+        if (DataMethods.gbDBExists(moPortalInfo.oClientInfo, "1", "tdProductStates S INNER JOIN tdProducts P ON P.ProductState=S.StateID", "P.ProductID=" + lProductID.ToString() + " AND S.WebPortalLock =-1", PublicEnums.wfEnumDataSources.wfDataSourceData))
         {
           rsPos.MoveNext();
           continue;
         }
 
         if (lVariantID > 0)
-          lVariantID = DataMethods.glGetDBValue(moPortalInfo.oClientInfo, "MainVariantID", "tdProductVariants", "VariantID=" + lVariantID.ToString() + " AND ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.E_WhatSql);
+          lVariantID = DataMethods.glGetDBValue(moPortalInfo.oClientInfo, "MainVariantID", "tdProductVariants", "VariantID=" + lVariantID.ToString() + " AND ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
         if (!bIgnorePosQuantity)
           cQuantity = rsPos[2].cValue;

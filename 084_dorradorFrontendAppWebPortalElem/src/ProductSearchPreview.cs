@@ -37,7 +37,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                 if (!string.IsNullOrEmpty(sImagePath))
                     sImagePath = dorrador.FrontendApp.WebPortal.Base.Toolfunctions.gsGetImagePath(moPortalInfo, true, false) + "/" + sImagePath;
 
-                string sSearchElementName = dorrador.Sys.Data.DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "ElementName", "tdWPElements", "ElementID=" + lSearchElement.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DataSourceLocal);
+                string sSearchElementName = dorrador.Sys.Data.DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "ElementName", "tdWPElements", "ElementID=" + lSearchElement.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 string ajaxPage = moPortalInfo.oClientInfo.sWebPageRoot + "/ie50/webportal/elementtypes/AJAXTools/AJAXTools.aspx?Key=" + moPortalInfo.sPortalName + "/";
                 ajaxPage += "&ClientID=" + moPortalInfo.oClientInfo.sClientID;
 

@@ -63,20 +63,20 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
             }
 
             if (calcmode == 0)
-                rating = DataMethods.gcGetDBValue(moPortalInfo.oClientInfo, "AVG(CAST(Rating AS MONEY)) AS VALUE", "tdRatings", clause, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DataSourceLocal);
+                rating = DataMethods.gcGetDBValue(moPortalInfo.oClientInfo, "AVG(CAST(Rating AS MONEY)) AS VALUE", "tdRatings", clause, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             else if (calcmode == 1)
-                rating = DataMethods.gcGetDBValue(moPortalInfo.oClientInfo, "AVG(CAST(Rating AS MONEY)-3) AS VALUE", "tdRatings", clause, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DataSourceLocal);
+                rating = DataMethods.gcGetDBValue(moPortalInfo.oClientInfo, "AVG(CAST(Rating AS MONEY)-3) AS VALUE", "tdRatings", clause, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             else if (calcmode == 2)
-                rating = DataMethods.glGetDBCount(moPortalInfo.oClientInfo, "tdRatings", clause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DataSourceLocal);
+                rating = DataMethods.glGetDBCount(moPortalInfo.oClientInfo, "tdRatings", clause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             else if (calcmode == 3)
-                rating = DataMethods.gcGetDBValue(moPortalInfo.oClientInfo, "SUM(CAST(Rating AS MONEY)-3) AS VALUE", "tdRatings", clause, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DataSourceLocal);
+                rating = DataMethods.gcGetDBValue(moPortalInfo.oClientInfo, "SUM(CAST(Rating AS MONEY)-3) AS VALUE", "tdRatings", clause, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             else if (calcmode == 4)
             {
-                decimal countGeneral = DataMethods.glGetDBCount(moPortalInfo.oClientInfo, "tdRatings", clauseNoValue, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DataSourceLocal);
+                decimal countGeneral = DataMethods.glGetDBCount(moPortalInfo.oClientInfo, "tdRatings", clauseNoValue, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if(countGeneral != 0)
                 {
-                    rating = 100 * (DataMethods.glGetDBCount(moPortalInfo.oClientInfo, "tdRatings", clause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DataSourceLocal) / countGeneral);
+                    rating = 100 * (DataMethods.glGetDBCount(moPortalInfo.oClientInfo, "tdRatings", clause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) / countGeneral);
                 }
             }
 

@@ -69,7 +69,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                     break;
             }
 
-            decimal rating = DataMethods.gcGetDBValue(moPortalInfo.oClientInfo, "AVG(CAST(Rating AS MONEY)) AS VALUE", "tdRatings", "tdRatings.RecordID=" + lRecordID.ToString() + " AND tdRatings.EntityID=" + RatingOrigin.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DataSourceLocal);
+            decimal rating = DataMethods.gcGetDBValue(moPortalInfo.oClientInfo, "AVG(CAST(Rating AS MONEY)) AS VALUE", "tdRatings", "tdRatings.RecordID=" + lRecordID.ToString() + " AND tdRatings.EntityID=" + RatingOrigin.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             FESC = Toolfunctions.gsGetElementText(moPortalInfo, mlElementID, "InputDesc", false);
             osHTML.bAppend("<DIV id=\"" + base.sElementName + "\">");

@@ -97,7 +97,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                     // visitor's rating from another's.
                     lsClause = lsClause.gsClauseAnd("WPLogID=" + (moPortalInfo.lLogID.ToString()));
                 }
-                loRs = Sys.Data.DataMethods.grsGetDBRecordset(moPortalInfo.oClientInfo, "Rating, MemoText", "tdRatings", lsClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSrcLocal);
+                loRs = Sys.Data.DataMethods.grsGetDBRecordset(moPortalInfo.oClientInfo, "Rating, MemoText", "tdRatings", lsClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             
             moPortalInfo.oClientInfo.oSessionCache.gbSetValue("WebPortal", "Form", "CurrentDynValues", loCurrentDynValues);
@@ -214,7 +214,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                     lsClause = lsClause.gsClauseAnd("WPLogID=" + (moPortalInfo.lLogID.ToString()));
                 }
 
-                bool lbExists = Sys.Data.DataMethods.gbDBExists(moPortalInfo.oClientInfo, "RatingID", "tdRatings", lsClause, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSrcLocal);
+                bool lbExists = Sys.Data.DataMethods.gbDBExists(moPortalInfo.oClientInfo, "RatingID", "tdRatings", lsClause, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 bool lbSuccess = false;
                 string lsSql;
@@ -246,10 +246,10 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                     // looking up its table and key column in tsEntities by the origin entity id.
                     if (oProps.get_bProp("SetChangeDate", false))
                     {
-                        string lsTable = Sys.Data.DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "DBTableName", "tsEntities", "EntityID=" + llRatingOrigin.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSrcStock);
+                        string lsTable = Sys.Data.DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "DBTableName", "tsEntities", "EntityID=" + llRatingOrigin.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (lsTable.bIsNotNullOrEmpty())
                         {
-                            string lsField = Sys.Data.DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "DBIndexField", "tsEntities", "EntityID=" + llRatingOrigin.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSrcStock);
+                            string lsField = Sys.Data.DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "DBIndexField", "tsEntities", "EntityID=" + llRatingOrigin.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                             lsClause = lsField + " = "+llRatingRecordId;
 
                             string lsSetClause = "ChangeDate = " + System.DateTime.Now.gs2Sql(true) + ", ChangeUser = " + moPortalInfo.oClientInfo.oClientProperties.sCurrentUser.gs2Sql();

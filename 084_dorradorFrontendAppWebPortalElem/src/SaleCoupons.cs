@@ -38,7 +38,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                     sCaption = Dictionary.gsTranslateUserLanguage(moPortalInfo.oClientInfo, "In den Warenkorb", moPortalInfo.sLanguage);
                 osHTML.bAppend(sCaption);
                 osHTML.bAppend("</button>");
-                int lLayoutID = DataMethods.glGetDBValue(moPortalInfo.oClientInfo, "LayoutID", "tdCouponPrintLayouts", "CouponID=" + CouponID.ToString() + " AND IsDefault=-1", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DataSourceLocal);
+                int lLayoutID = DataMethods.glGetDBValue(moPortalInfo.oClientInfo, "LayoutID", "tdCouponPrintLayouts", "CouponID=" + CouponID.ToString() + " AND IsDefault=-1", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 osHTML.bAppend("<input type=\"hidden\" value=\"" + lLayoutID.ToString() + "\" name=\"CouponLayoutID\" id=\"" + base.sElementName + "_layoutID\" />");
 
                 osHTML.bAppend("</form>");
@@ -63,10 +63,10 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                 string couponText = moPortalInfo.oRequest.Form["CouponText"];
                 StringFunctions.gbRemoveXSS(ref couponText);
                 int lCouponID = Toolfunctions.glGetWebPortalParam(moPortalInfo, "CouponID");
-                Recordset rsCoupon = DataMethods.grsGetDBRecordset(moPortalInfo.oClientInfo, "*", "tdCoupons", "CouponID=" + lCouponID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DataSourceLocal);
+                Recordset rsCoupon = DataMethods.grsGetDBRecordset(moPortalInfo.oClientInfo, "*", "tdCoupons", "CouponID=" + lCouponID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 bool bValueFromSalesPos = rsCoupon["CouponValueFromSalesPos"].bValue;
                 if(!bValueFromSalesPos)
-                    couponValue = DataMethods.gcGetDBValue(moPortalInfo.oClientInfo, "CouponValue", "tdCoupons", "CouponID=" + lCouponID.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DataSourceLocal);
+                    couponValue = DataMethods.gcGetDBValue(moPortalInfo.oClientInfo, "CouponValue", "tdCoupons", "CouponID=" + lCouponID.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 else if (couponValue < 0)
                     return false;
                 int lLayoutID = DataTypeFunctions.glCInt(moPortalInfo.oRequest.Form["CouponLayoutID"]);

@@ -127,12 +127,12 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
             {
                 // The shop restriction only applies when the shop has at least one row in
                 // tdWPShopShipmentConditions; a shop with none sees every condition.
-                if (DataMethods.gbDBExists(moPortalInfo.oClientInfo, "*", "tdWPShopShipmentConditions", "ShopID=" + lCurrentShopID.ToString(), wfEnumDataSources.wfDataSourceDefault))
+                if (DataMethods.gbDBExists(moPortalInfo.oClientInfo, "*", "tdWPShopShipmentConditions", "ShopID=" + lCurrentShopID.ToString(), wfEnumDataSources.wfDataSourceData))
                     filter = filter.gsClauseAnd("tdShipmentConditions.ShipmentCondName IN (SELECT ShipmentCondName from tdWPShopShipmentConditions WHERE ShopID=" + lCurrentShopID.ToString() + " )");
             }
             #endregion
 
-            rs = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, spalten, tableName, filter, "", order, wfEnumDataSources.wfDataSourceDefault);
+            rs = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, spalten, tableName, filter, "", order, wfEnumDataSources.wfDataSourceData);
 
             bool match = false;
 

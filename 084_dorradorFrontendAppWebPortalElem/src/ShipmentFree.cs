@@ -58,9 +58,9 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 
             // When the shop has NoShipmentCosts set, the lookups are skipped and the amount stays
             // 0.
-            if (!DataMethods.gbGetDBValue(moPortalInfo.oClientInfo, "NoShipmentCosts", "tdWPShops", "ShopID=" + ShopFunctions.glGetCurrentShopID(moPortalInfo).ToString(), false, wfEnumDataSources.wfDataSourceDefault))
+            if (!DataMethods.gbGetDBValue(moPortalInfo.oClientInfo, "NoShipmentCosts", "tdWPShops", "ShopID=" + ShopFunctions.glGetCurrentShopID(moPortalInfo).ToString(), false, wfEnumDataSources.wfDataSourceData))
             {
-                FastRecordset rs = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, "ExemptAmount, ExemptPriceType", "tdShipmentCountries", "CountryID=" + sCountry.gs2Sql() + " AND ShipmentCondName=" + sShipmentCondition.gs2Sql(), "", "", wfEnumDataSources.wfDataSourceDefault);
+                FastRecordset rs = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, "ExemptAmount, ExemptPriceType", "tdShipmentCountries", "CountryID=" + sCountry.gs2Sql() + " AND ShipmentCondName=" + sShipmentCondition.gs2Sql(), "", "", wfEnumDataSources.wfDataSourceData);
                 if (!rs.EOF)
                 {
                     cExemptAmount = rs[0].cValue;
@@ -71,7 +71,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                 // amount marks the country description for $3 below.
                 if (cExemptAmount == 0)
                 {
-                    rs = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, "ExemptAmount, ExemptPriceType", "tdShipmentCountryGroups", "CountryGroupName = (SELECT CountryGroup FROM tdCountries WHERE CountryID = " + sCountry.gs2Sql() + ") AND ShipmentCondName=" + sShipmentCondition.gs2Sql(), "", "", wfEnumDataSources.wfDataSourceDefault);
+                    rs = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, "ExemptAmount, ExemptPriceType", "tdShipmentCountryGroups", "CountryGroupName = (SELECT CountryGroup FROM tdCountries WHERE CountryID = " + sCountry.gs2Sql() + ") AND ShipmentCondName=" + sShipmentCondition.gs2Sql(), "", "", wfEnumDataSources.wfDataSourceData);
                     if (!rs.EOF)
                     {
                         cExemptAmount = rs[0].cValue;
@@ -117,7 +117,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
             }
 
             // CalculationBase 0 selects the order-value text, any other value the weight text.
-            int lCalculationbase = DataMethods.glGetDBValue(moPortalInfo.oClientInfo, "CalculationBase", "tdShipmentConditions", "ShipmentCondName=" + sShipmentCondition.gs2Sql(), 0, wfEnumDataSources.wfDataSourceDefault);
+            int lCalculationbase = DataMethods.glGetDBValue(moPortalInfo.oClientInfo, "CalculationBase", "tdShipmentConditions", "ShipmentCondName=" + sShipmentCondition.gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
             if (lCalculationbase == 0)
             {
                 sText = Toolfunctions.gsGetElementText(moPortalInfo, mlElementID, "Text");
@@ -137,7 +137,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 
             if (sText.Contains("$2"))
             {
-                string sShipmcondDescTemp = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "ShipmentCondDesc", "tdShipmentconditions", "ShipmentCondName=" + sShipmentCondition.gs2Sql(), "", wfEnumDataSources.wfDataSourceDefault);
+                string sShipmcondDescTemp = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "ShipmentCondDesc", "tdShipmentconditions", "ShipmentCondName=" + sShipmentCondition.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
                 sShipmcondDescTemp = Dictionary.gsTranslateUserLanguage(moPortalInfo.oClientInfo, sShipmcondDescTemp, moPortalInfo.sLanguage);
                 sText = sText.Replace("$2", sShipmcondDescTemp);
             }
@@ -148,9 +148,9 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                 // The country name is used only when the amount came from the country row;
                 // otherwise the group name.
                 if (bDefaultTextUsed)
-                    sCountryDescTemp = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "CountryDesc", "tdCountries", "CountryID=" + sCountry.gs2Sql(), "", wfEnumDataSources.wfDataSourceDefault);
+                    sCountryDescTemp = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "CountryDesc", "tdCountries", "CountryID=" + sCountry.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
                 else
-                    sCountryDescTemp = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "CountryGroupDesc", "tdCountryGroups", "CountryGroupName = (SELECT CountryGroup FROM tdCountries WHERE CountryID = " + sCountry.gs2Sql() + ")", "", wfEnumDataSources.wfDataSourceDefault);
+                    sCountryDescTemp = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "CountryGroupDesc", "tdCountryGroups", "CountryGroupName = (SELECT CountryGroup FROM tdCountries WHERE CountryID = " + sCountry.gs2Sql() + ")", "", wfEnumDataSources.wfDataSourceData);
 
                 if (!string.IsNullOrEmpty(sCountryDescTemp))
                     sCountryDescTemp = Dictionary.gsTranslateUserLanguage(moPortalInfo.oClientInfo, sCountryDescTemp, moPortalInfo.sLanguage);

@@ -61,7 +61,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                 return true;
 
             string sCurr = ShoppingCartFunctions.gsGetCurrUnit(moPortalInfo);
-            int lCurrDecimals = DataMethods.glGetDBValue(moPortalInfo.oClientInfo, "CurrDecimals", "tdcurrencies", "CurrUnit=" + ShoppingCartFunctions.gsGetCurrUnit(moPortalInfo).gs2Sql(), 0, wfEnumDataSources.wfDataSourceDefault);
+            int lCurrDecimals = DataMethods.glGetDBValue(moPortalInfo.oClientInfo, "CurrDecimals", "tdcurrencies", "CurrUnit=" + ShoppingCartFunctions.gsGetCurrUnit(moPortalInfo).gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
 
             // One row per tax rate: column 0 rate, 1 tax sum, 2 quantity sum, 3 price sum; these
             // indexes feed $3, $4, $1 and $2 below.
@@ -78,15 +78,15 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
             switch (lShowMode)
             {
                 case 1:
-                    sCurr = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + sCurr.gsStr2Sql(), "", wfEnumDataSources.wfDataSourceDefault);
+                    sCurr = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + sCurr.gsStr2Sql(), "", wfEnumDataSources.wfDataSourceData);
                     break;
                 case 2:
-                    sCurr = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "CurrDesc", "tdCurrencies", "CurrUnit=" + sCurr.gsStr2Sql(), "", wfEnumDataSources.wfDataSourceDefault);
+                    sCurr = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "CurrDesc", "tdCurrencies", "CurrUnit=" + sCurr.gsStr2Sql(), "", wfEnumDataSources.wfDataSourceData);
                     break;
             }
 
             // Grouped by TaxRate and ordered highest rate first, one label per rate.
-            FastRecordset rsSummary = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, sFields, "tdWPShoppingCartPos", sFilter, "TaxRate", "TaxRate desc", wfEnumDataSources.wfDataSourceDefault);
+            FastRecordset rsSummary = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, sFields, "tdWPShoppingCartPos", sFilter, "TaxRate", "TaxRate desc", wfEnumDataSources.wfDataSourceData);
             if (rsSummary.EOF)
                 return true;
 

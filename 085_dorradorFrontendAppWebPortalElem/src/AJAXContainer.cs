@@ -368,7 +368,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.Sys
             }
             catch(Exception _oException)
             {
-                this.moPortalInfo.oClientInfo.LogSysEvent("Fehler bei Ermittlung des Kundenfelds bei Cache-Container (" + sField + "): " + _oException.Message, dorrador.Sys.Tools.wfEnumEventLogEntryTypes.wfELError);
+                this.moPortalInfo.oClientInfo.LogSysEvent("Fehler bei Ermittlung des Kundenfelds bei Cache-Container (" + sField + "): " + _oException.Message, dorrador.Sys.Tools.wfEnumEventLogEntryTypes.Error);
             }
             return _sRet;
         }

@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
                                                     "tsTempAddressImport",
                                                     "ImportUserInitials=" + DataTools.gsStr2Sql((oClientInfo.oClientProperties.sCurrentUser)),
                                                     "", "",
-                                                    PublicEnums.wfEnumDataSources.wfwfDRP);
+                                                    PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rs.EOF)
             {
                 // The item IDs are joined with ";" and no separator goes before the first one, for
@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
                                                     "tsTempAddressImport",
                                                     "ImportPosID=" + lImportPosId,
                                                     "", "",
-                                                    PublicEnums.wfEnumDataSources.wfwfDRP);
+                                                    PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // A missing staging row counts as an address error, and no customer or contact is
             // attempted for it.
@@ -87,7 +87,7 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
             }
             else
             {
-                string sTmp = DataMethods.gsGetDBValue(oClientInfo, "AddressNumber", "tdAddresses", "AddressID=" + lAddressId, "", PublicEnums.wfEnumDataSources.wfwfDRP);
+                string sTmp = DataMethods.gsGetDBValue(oClientInfo, "AddressNumber", "tdAddresses", "AddressID=" + lAddressId, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 oVList.Add(sTmp);
             }
 
@@ -115,7 +115,7 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
                 }
                 else
                 {
-                    string tmp = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + lCustomerId, "", PublicEnums.wfEnumDataSources.wfwfDRP);
+                    string tmp = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + lCustomerId, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     oVList.Add(tmp);
                 }
             }
@@ -136,7 +136,7 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
             }
             else if (lExistingContactId > 0)
             {
-                string sTmp = DataMethods.gsGetDBValue(oClientInfo, "ContactNumber", "tdContacts", "ContactID=" + lExistingContactId, "", PublicEnums.wfEnumDataSources.wfwfDRP);
+                string sTmp = DataMethods.gsGetDBValue(oClientInfo, "ContactNumber", "tdContacts", "ContactID=" + lExistingContactId, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 oVList.Add(sTmp);
             }
 
@@ -257,7 +257,7 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
                 sWhere = DataTools.gsClauseAnd(sWhere, "LastName=" + DataTools.gsStr2Sql(rs.get_Fields("LastName").sValue));
                 sWhere = DataTools.gsClauseAnd(sWhere, "AddressID=" + lAddressId);
                 return DataMethods.glGetDBValue(oClientInfo, "ContactID", "tdContacts", sWhere, 0,
-                                                PublicEnums.wfEnumDataSources.wfwfDRP);
+                                                PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             // Returns -1 when the first or last name is empty, so no lookup runs. The caller only
@@ -269,7 +269,7 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
         private int mlCheckCustomerExists(ClientInfo oClientInfo, int lAddressId)
         {
             //'Prüfen ob Kunde vorhanden ist
-            return DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" + lAddressId, 0, PublicEnums.wfEnumDataSources.wfwfDRP);
+            return DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" + lAddressId, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         private bool mbReplacePlaceholders(ClientInfo oClientInfo)
@@ -391,13 +391,13 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
             try
             {
                 //' generische Ermittlung eines passenden Vorlagekunden (Webshop)
-                int vCustomerIdTemplate = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "CountryID=" + DataTools.gsStr2Sql(sCountryId), 0, PublicEnums.wfEnumDataSources.wfwfDRP);
+                int vCustomerIdTemplate = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "CountryID=" + DataTools.gsStr2Sql(sCountryId), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // The template customer is looked up in order: the country first, then the
                 // country's group, then the general property. The first nonzero result wins.
                 if (vCustomerIdTemplate == 0)
                 {
                     vCustomerIdTemplate = DataMethods.glGetDBValue(oClientInfo, "cg.DefaultCustomer", "tdCountryGroups cg INNER JOIN tdCountries c ON c.CountryGroup=cg.CountryGroupName",
-                                                    "c.CountryID=" + DataTools.gsStr2Sql(sCountryId), 0, PublicEnums.wfEnumDataSources.wfwfDRP);
+                                                    "c.CountryID=" + DataTools.gsStr2Sql(sCountryId), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
 
                 if (vCustomerIdTemplate == 0)
@@ -410,7 +410,7 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
                 if (vCustomerIdTemplate == 0)
                     throw new Exception("Es existiert kein Vorlagekunde!");
 
-                customerRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCustomers", "CustomerID=" + vCustomerIdTemplate, "", "", PublicEnums.wfEnumDataSources.wfwfDRP);
+                customerRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCustomers", "CustomerID=" + vCustomerIdTemplate, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (customerRs.EOF)
                     throw new Exception("Der Vorlagekunde konnte nicht ermittelt werden!");
@@ -568,10 +568,10 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
             int lMax = 0;
 
             //' Adressnummer auslesen
-            sAddressNumber = DataMethods.gsGetDBValue(oClientInfo, "AddressNumber", "tdAddresses", "AddressID=" + lAddressID, "", PublicEnums.wfEnumDataSources.wfwfDRP);
+            sAddressNumber = DataMethods.gsGetDBValue(oClientInfo, "AddressNumber", "tdAddresses", "AddressID=" + lAddressID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             //' alle Kontakte unter der AdressNr ermitteln
-            rsCheck = DataMethods.grsGetDBRecordset(oClientInfo, "ContactNumber", "tdContacts", "AddressID=" + lAddressID, "", "", PublicEnums.wfEnumDataSources.wfwfDRP);
+            rsCheck = DataMethods.grsGetDBRecordset(oClientInfo, "ContactNumber", "tdContacts", "AddressID=" + lAddressID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             //' Ersten Kontakt anlegen?
             if (rsCheck.EOF)

@@ -932,19 +932,19 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
             {
                 QueryParams oParams = new QueryParams("Language", sLanguageFromFile);
                 if (DataMethods.gbDBExistsPQ(oClientInfo, "LanguageDesc", "tdUserLanguages", "LanguageID=@Language",
-                    oParams, PublicEnums.wfEnumDataSources.wdDataSourceMaster))
+                    oParams, PublicEnums.wfEnumDataSources.wfDataSourceData))
                     return sLanguageFromFile;
 
                 //LanguageDesc ermitteln
                 return DataMethods.gsGetDBValuePQ(oClientInfo, "LanguageID", "tdUserLanguages", "LanguageDesc=@Language",
-                    oParams, oClientInfo.oClientProperties.sCurrentLanguage, PublicEnums.wfEnumDataSources.wdDataSourceMaster);
+                    oParams, oClientInfo.oClientProperties.sCurrentLanguage, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
         }
 
         //Anrede ermitteln
         private static string msGetAddressTitle(ClientInfo oClientInfo, string sTitleIDFromFile, ref string sErr)
         {
-            if (DataMethods.gbDBExists(oClientInfo, "TitleID", "tdAddressTitles", "TitleID=" + DataTools.gsStr2Sql(sTitleIDFromFile), PublicEnums.wfEnumDataSources.wdDataSourceMaster))
+            if (DataMethods.gbDBExists(oClientInfo, "TitleID", "tdAddressTitles", "TitleID=" + DataTools.gsStr2Sql(sTitleIDFromFile), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 return sTitleIDFromFile;
             else
             {
@@ -966,12 +966,12 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
                 //Existiert LandID bereits
                 QueryParams oParams = new QueryParams("Country", sCountryFromFile);
                 if (DataMethods.gbDBExistsPQ(oClientInfo, "CountryDesc", "tdCountries", "CountryID=@Country",
-                    oParams, PublicEnums.wfEnumDataSources.wdDataSourceMaster))
+                    oParams, PublicEnums.wfEnumDataSources.wfDataSourceData))
                     return sCountryFromFile;
 
                 //LandID ermitteln
                 return DataMethods.gsGetDBValuePQ(oClientInfo, "CountryID", "tdCountries", "CountryDesc=@Country",
-                    oParams, "DE", PublicEnums.wfEnumDataSources.wdDataSourceMaster);
+                    oParams, "DE", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
         }
 

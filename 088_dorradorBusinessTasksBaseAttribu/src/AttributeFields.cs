@@ -28,7 +28,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
         {
             if (sAttribute.bIsNullOrEmpty())
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Ungültiger Name angegeben"), "", PublicEnums.wfEnumErrorTypes.INFO);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Ungültiger Name angegeben"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
 
@@ -44,7 +44,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
             {
                 if (lFieldLen == 0 || lFieldLen > 255)
                 {
-                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Ungültige Feldlänge angegeben"), "", PublicEnums.wfEnumErrorTypes.INFO);
+                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Ungültige Feldlänge angegeben"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
             }
@@ -93,7 +93,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
         {
             if (sAttribute.bIsNullOrEmpty())
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Ungültiger Name angegeben"), "", PublicEnums.wfEnumErrorTypes.INFO);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Ungültiger Name angegeben"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
 
@@ -111,11 +111,11 @@ namespace dorrador.BusinessTasks.Base.Attributes
                 {
                     // This reads schema only. "1=2" returns no rows, and the call throws when the
                     // column does not exist.
-                    rs1 = DataMethods.grsGetDBRecordset(oClientInfo, sField, "tdAttributeValues", "1=2", "", "", PublicEnums.wfEnumDataSources.APPLICATIONTABLE);
+                    rs1 = DataMethods.grsGetDBRecordset(oClientInfo, sField, "tdAttributeValues", "1=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 catch
                 {
-                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Das angegebene Feld wurde nicht gefunden"), "", PublicEnums.wfEnumErrorTypes.INFO);
+                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Das angegebene Feld wurde nicht gefunden"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -151,7 +151,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
 
                         if (lFieldLen == 0 || lFieldLen > 255)
                         {
-                            oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Ungültige Feldlänge angegeben"), "", PublicEnums.wfEnumErrorTypes.INFO);
+                            oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Ungültige Feldlänge angegeben"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                             return false;
                         }
 
@@ -282,9 +282,9 @@ namespace dorrador.BusinessTasks.Base.Attributes
                         // Retyping to type 9 is refused once any value exists. Empty columns are
                         // simply altered to nvarchar(10).
                         if (DataMethods.gbDBExists(oClientInfo, sField, "tdAttributeValues", sField + " IS NOT NULL",
-                            PublicEnums.wfEnumDataSources.APPLICATIONTABLE))
+                            PublicEnums.wfEnumDataSources.wfDataSourceData))
                         {
-                            oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Das Kennzeichen kann nicht auf den Typ Verweis geändert werden, da es bereits Werte enthält. Bitte legen Sie ein neues Kennzeichen an."), "", PublicEnums.wfEnumErrorTypes.INFO);
+                            oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Das Kennzeichen kann nicht auf den Typ Verweis geändert werden, da es bereits Werte enthält. Bitte legen Sie ein neues Kennzeichen an."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                             return false;
                         }
 
@@ -386,7 +386,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
             try
             {
                 vntVal = DataMethods.gvntGetDBValue(oClientInfo, "Attr_" + sAttribute, "tdAttributeValues", "RecordID=" + lRecordID + " AND EntityID=" + lEntityID
-                                                     , null, PublicEnums.wfEnumDataSources.APPLICATIONTABLE);
+                                                     , null, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             catch
             {
@@ -411,7 +411,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
             string sVal;
             // The type and length come from tdAttributes. An attribute without a definition row
             // returns false before anything is written.
-            Recordset rs1 = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeType,FieldLength", "tdAttributes", "AttributeName=" + DataTools.gsStr2Sql(sAttribute), "", "", PublicEnums.wfEnumDataSources.APPLICATIONTABLE);
+            Recordset rs1 = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeType,FieldLength", "tdAttributes", "AttributeName=" + DataTools.gsStr2Sql(sAttribute), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rs1.EOF) return false;
 
@@ -423,7 +423,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
 
             // A values row for the record is created on first write, so the UPDATE below has a row
             // to change.
-            if (!DataMethods.gbDBExists(oClientInfo, "RecordID", "tdAttributeValues", sChk, PublicEnums.wfEnumDataSources.APPLICATIONTABLE))
+            if (!DataMethods.gbDBExists(oClientInfo, "RecordID", "tdAttributeValues", sChk, PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 sSQL = "INSERT INTO tdAttributeValues(RecordID,EntityID) VALUES (" + lRecordID + "," + lEntityID + ")";
                 DataMethods2.glDBExecute(oClientInfo, sSQL);
@@ -539,7 +539,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
 
             // A change-log entry is written only when the entity has an EntityName. Otherwise the
             // write still succeeds without a log entry.
-            string sTableName = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tsEntities", "EntityID=" + lEntityID, "", PublicEnums.wfEnumDataSources.SYSTEMTABLE);
+            string sTableName = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tsEntities", "EntityID=" + lEntityID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (sTableName.bIsNotNullOrEmpty())
             {
                 string sField = "Attr_" + sAttribute;
@@ -623,7 +623,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
                         if (sClause.bIsNotNullOrEmpty()) sClause = sClause + sLogOp;
 
                         //AttributeType
-                        lType = DataMethods.glGetDBValue(oClientInfo, "AttributeType", "tdAttributes", "AttributeName=" + DataTools.gsStr2Sql(sUnderline), 0, PublicEnums.wfEnumDataSources.APPLICATIONTABLE);
+                        lType = DataMethods.glGetDBValue(oClientInfo, "AttributeType", "tdAttributes", "AttributeName=" + DataTools.gsStr2Sql(sUnderline), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         // Type 5 always compares with "=", so a leading operator character stays
                         // part of the value.
@@ -663,7 +663,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
 
             if (sClause.bIsNullOrEmpty()) return "";
 
-            sTableName = DataMethods.gsGetDBValue(oClientInfo, "DBTableName", "tsEntities", "EntityID=" + lEntityID, "", PublicEnums.wfEnumDataSources.SYSTEMTABLE);
+            sTableName = DataMethods.gsGetDBValue(oClientInfo, "DBTableName", "tsEntities", "EntityID=" + lEntityID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // These entity IDs store their attributes under entity 1000 and are joined on
             // AddressID.
@@ -700,7 +700,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
                     break;
 
                 default:
-                    sIndexField = DataMethods.gsGetDBValue(oClientInfo, "DBIndexField", "tsEntities", "EntityID=" + lEntityID, "", PublicEnums.wfEnumDataSources.SYSTEMTABLE);
+                    sIndexField = DataMethods.gsGetDBValue(oClientInfo, "DBIndexField", "tsEntities", "EntityID=" + lEntityID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     break;
             }
 

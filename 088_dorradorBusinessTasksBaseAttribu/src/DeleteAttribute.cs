@@ -19,7 +19,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
             // A set DeleteLock cancels the delete. Otherwise both the definition and the column
             // are dropped here, before the delete itself happens.
             if (DataMethods.gbGetDBValue(oClientInfo, "DeleteLock", "tdAttributes", "AttributeName=" + sParam.gs2Sql()
-                                    ,false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.APPLICATIONTABLE))
+                                    ,false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 sMsg = Dictionary.gsTranslate(oClientInfo, "Das Kennzeichen kann nicht gelöscht werden, da es mit einer internen Lösch-Sperre versehen wurde.");
                 bCancel = true;
@@ -38,7 +38,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
 
             sCol = "Attr_" + AttributeFields.gsGetAttributeName(sParams);
 
-            try { bExists = DataMethods.gbDBExists(oClientInfo, sCol, "tdAttributeValues", sCol + " is not null", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.APPLICATIONTABLE); }
+            try { bExists = DataMethods.gbDBExists(oClientInfo, sCol, "tdAttributeValues", sCol + " is not null", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); }
             catch { }
 
             if (bExists)

@@ -29,7 +29,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
 
             if (lState == 0)
             {
-                rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributes", "", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.APPLICATIONTABLE);
+                rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributes", "", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (!rs.EOF)
                 {
@@ -58,7 +58,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
             // value copy and does not create columns again.
             GeneralProperties.gbSetGeneralProperty(oClientInfo, "UpdateAttributes", 1, 0, 0);
 
-            rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValuesOld", "UpdateState=0", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.APPLICATIONTABLE);
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValuesOld", "UpdateState=0", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rs.EOF)
             {

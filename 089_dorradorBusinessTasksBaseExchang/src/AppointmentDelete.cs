@@ -39,12 +39,12 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
             AppointmentMethods.gbMarkForDeleting(oClientInfo, lTaskID);
 
             // Loop through series tasks
-            int lTaskSeriesID = DataMethods.glGetDBValue(oClientInfo, "TaskSeriesID", "tsTasks", "TaskID=" + lTaskID, 0, wfEnumDataSources.wfDefault);
+            int lTaskSeriesID = DataMethods.glGetDBValue(oClientInfo, "TaskSeriesID", "tsTasks", "TaskID=" + lTaskID, 0, wfEnumDataSources.wfDataSourceData);
 
             // Zero means the task belongs to no series, so only the single appointment is marked.
             if (lTaskSeriesID > 0)
             {
-                int lFirstTask = DataMethods.glGetDBValue(oClientInfo, "TaskID", "tsTaskSeries", "TaskSeriesID=" + lTaskSeriesID, 0, wfEnumDataSources.wfDefault);
+                int lFirstTask = DataMethods.glGetDBValue(oClientInfo, "TaskID", "tsTaskSeries", "TaskSeriesID=" + lTaskSeriesID, 0, wfEnumDataSources.wfDataSourceData);
 
                 // Only deleting the first task of a series marks the rest; deleting any other
                 // occurrence marks that one alone.
@@ -55,7 +55,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 
                     Recordset rsTasks = DataMethods.grsGetDBRecordset(oClientInfo, 
                                                                       "TaskID", "tsTasks", 
-                                                                      sWhere, "", "", wfEnumDataSources.wfDefault);
+                                                                      sWhere, "", "", wfEnumDataSources.wfDataSourceData);
 
                     // An empty recordset skips the loop, so a series with no other tasks ends
                     // here.

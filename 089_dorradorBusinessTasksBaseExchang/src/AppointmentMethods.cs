@@ -44,7 +44,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 				// Only tasks from the own calendar (CalendarID=0) that are planned for this
 				// connection's resource are candidates.
 				String sFilter = "CalendarID=0 AND t.ResourcePlanningID>0 AND ra.ResourceID=" + mlResourceID;
-				Int32 lLastDays = DataMethods.glGetDBValue(moClientInfo, "ISNULL(LastDays,30)", "tdExchangeConnections", "ExchangeConnectionID=" + mlConnectionID, 0, PublicEnums.wfEnumDataSources.Server);
+				Int32 lLastDays = DataMethods.glGetDBValue(moClientInfo, "ISNULL(LastDays,30)", "tdExchangeConnections", "ExchangeConnectionID=" + mlConnectionID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 				DateTime dtLastSyncDate = moClientInfo.oClientProperties.dtBookingDate.Date.AddDays(-lLastDays);
 				// A task is resent when it has never been synced, or when it was changed or
 				// created after its last sync; when ChangeDate is NULL, CreationDate is used.
@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 					" INNER JOIN tdResources r ON ra.ResourceID=r.ResourceID " +
 					" LEFT JOIN tdExchangeRecordItems eri ON " +
 					"     t.TaskID=eri.RecordID AND eri.ExchangeConnectionID=" + mlConnectionID +
-					"    AND eri.EntityID=" + (Int32)wfEnumEntities.Tasks, sFilter, "", "", PublicEnums.wfEnumDataSources.Server);
+					"    AND eri.EntityID=" + (Int32)wfEnumEntities.Tasks, sFilter, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				while (!rsTasks.EOF)
 				{
 					gSyncLocalItem(moClientInfo, mlConnectionID, msOwner, mlResourceID, moExchangeService, oFolder, rsTasks["TaskID"].lValue);
@@ -121,7 +121,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 					"     t.TaskID=eri.RecordID AND eri.ExchangeConnectionID=" + lConnectionID +
 					"    AND eri.EntityID=" + (Int32)wfEnumEntities.Tasks +
 					" INNER JOIN tdResources r ON ra.ResourceID=r.ResourceID",
-					sFilter,"","",PublicEnums.wfEnumDataSources.Server);
+					sFilter,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
 				while (!rsTask.EOF)
 				{
 					Appointment oAppointment;
@@ -173,7 +173,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 					oAppointment.Body = new MessageBody();
 					// TaskText is read separately and is not part of the joined select; for a
 					// missing row the body text defaults to an empty string.
-					oAppointment.Body.Text=DataMethods.gsGetDBValue(oClientInfo, "TaskText", "tsTasks", "TaskID=" + rsTask["TaskID"].lValue, "", PublicEnums.wfEnumDataSources.Server);
+					oAppointment.Body.Text=DataMethods.gsGetDBValue(oClientInfo, "TaskText", "tsTasks", "TaskID=" + rsTask["TaskID"].lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					oAppointment.Body.BodyType=BodyType.Text;
 					// Local importance codes: 1 = Low, 2 = High, anything else = Normal. The
 					// import in glSaveRemoteAppointmentToLocal writes back 1/2/0, so a round trip
@@ -259,7 +259,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 		private Recurrence mGetRecurrencePattern(ClientInfo oClientInfo, Int32 lTaskCycle, Int32 lTaskSeriesID, DateTime dtTaskDueDate)
 		{
 			Recurrence oPattern = null;
-			Recordset rsTaskSeries = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsTaskSeries", "TaskSeriesID=" + lTaskSeriesID, "", "", PublicEnums.wfEnumDataSources.Server);
+			Recordset rsTaskSeries = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsTaskSeries", "TaskSeriesID=" + lTaskSeriesID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (!rsTaskSeries.EOF)
 			{
 				Int32 lCount;
@@ -378,7 +378,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 			{
 				if (oFolder != null)
 				{
-					String sSyncState = DataMethods.gsGetDBValue(moClientInfo, "SyncState", "tdExchangeConnections", "ExchangeConnectionID=" + mlConnectionID, "", PublicEnums.wfEnumDataSources.Server);
+					String sSyncState = DataMethods.gsGetDBValue(moClientInfo, "SyncState", "tdExchangeConnections", "ExchangeConnectionID=" + mlConnectionID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					// Without a stored SyncState, a first sync would import the entire mailbox
 					// folder. When previous items are not wanted, the state is advanced through
@@ -387,7 +387,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 					{// wenn keine alten Termine übernommen werden, nei sync die alten Items vorbeigehen
 						// The flag is read from TransferPreviousItems; true skips the
 						// fast-forward, and false (also the default) runs it.
-						Boolean bDoNotTransferPreviousItems = DataMethods.gbGetDBValue(moClientInfo, "TransferPreviousItems", "tdExchangeConnections", "ExchangeConnectionID=" + mlConnectionID, false, PublicEnums.wfEnumDataSources.Server);
+						Boolean bDoNotTransferPreviousItems = DataMethods.gbGetDBValue(moClientInfo, "TransferPreviousItems", "tdExchangeConnections", "ExchangeConnectionID=" + mlConnectionID, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 						if(!bDoNotTransferPreviousItems)
 						{// erst mal das SyncState holen.
 							do
@@ -405,14 +405,14 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 						}
 					}
 
-					Int32 lLastDays = DataMethods.glGetDBValue(moClientInfo, "ISNULL(LastDays,30)", "tdExchangeConnections", "ExchangeConnectionID=" + mlConnectionID, 0, PublicEnums.wfEnumDataSources.Server);
+					Int32 lLastDays = DataMethods.glGetDBValue(moClientInfo, "ISNULL(LastDays,30)", "tdExchangeConnections", "ExchangeConnectionID=" + mlConnectionID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					bMoreItems = false;
 					do
 					{
 						// SyncState is reread from the database on each page because it is stored
 						// after every successfully processed batch.
-						sSyncState = DataMethods.gsGetDBValue(moClientInfo, "SyncState", "tdExchangeConnections", "ExchangeConnectionID=" + mlConnectionID, "", PublicEnums.wfEnumDataSources.Server);
+						sSyncState = DataMethods.gsGetDBValue(moClientInfo, "SyncState", "tdExchangeConnections", "ExchangeConnectionID=" + mlConnectionID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 						// Only the End property is requested at first, just enough to filter out
 						// past appointments before the full load.
 						PropertySet oPropertySet = new PropertySet(BasePropertySet.IdOnly, AppointmentSchema.End);
@@ -434,7 +434,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 									// case-sensitive.
 									if (DataMethods.gbDBExists(moClientInfo, "PendingDeleteItemID", "tdExchangePendingDeletes", 
 										"DeletedExchangeItemID=" + DataTools.gsStr2Sql(change.ItemId.UniqueId) + " COLLATE Latin1_General_CS_AS "+
-										" AND Entity='Appointment' AND ExchangeConnectionID=" + mlConnectionID, PublicEnums.wfEnumDataSources.Server))
+										" AND Entity='Appointment' AND ExchangeConnectionID=" + mlConnectionID, PublicEnums.wfEnumDataSources.wfDataSourceData))
 										deletedItems.Add(change.ItemId.UniqueId);
 								}
 								else if (change.Item!=null)
@@ -571,7 +571,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 				"tsTasks t LEFT JOIN tdExchangeRecordItems eri ON " +
 				" t.TaskID=eri.RecordID AND eri.ExchangeConnectionID=" + lConnectionID + 
 				" AND eri.EntityID=" + (Int32)wfEnumEntities.Tasks, "ExchangeItemID=" + sItemID.gs2Sql() + " COLLATE Latin1_General_CS_AS ",
-				0, PublicEnums.wfEnumDataSources.Server);
+				0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lTaskID > 0)
 			{
 				General.Appointment oAppointment = new General.Appointment();
@@ -605,7 +605,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 				" t.TaskID=eri.RecordID AND eri.ExchangeConnectionID=" + lConnectionID + "" +
 				" AND eri.EntityID="+ (Int32)wfEnumEntities.Tasks,
 				"ExchangeItemID=" + oExchangeAppointment.Id.UniqueId.gs2Sql() + " COLLATE Latin1_General_CS_AS",
-				0, PublicEnums.wfEnumDataSources.Server);
+				0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			return glSaveRemoteAppointmentToLocal(oClientInfo, lConnectionID, oCalenderFolderID, sCreatorName, lResourceID, lTaskID, oExchangeAppointment);
 		}
 		/// <summary>
@@ -913,7 +913,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 				{
 					Recordset rsTasks = DataMethods.grsGetDBRecordset(oClientInfo, "TaskID",
 						"tsTasks", "ImportedFromExchangeConnectionID=" + lExchangeConnectionID,
-						"", "", PublicEnums.wfEnumDataSources.Server);
+						"", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					while (!rsTasks.EOF)
 					{
 						General.Appointment oAppointment = new General.Appointment();
@@ -946,7 +946,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 		{
 			Recordset rsExchangeRecordItems = DataMethods.grsGetDBRecordset(oClientInfo,
 				"ExchangeItemID,ExchangeConnectionID", "tdExchangeRecordItems",
-				"isNull(ExchangeItemID,'')<>'' AND EntityID=" + (Int32)wfEnumEntities.Tasks + " AND RecordID=" + lTaskID, "", "", PublicEnums.wfEnumDataSources.Server);
+				"isNull(ExchangeItemID,'')<>'' AND EntityID=" + (Int32)wfEnumEntities.Tasks + " AND RecordID=" + lTaskID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rsExchangeRecordItems.EOF)
 			{
 				if (!DataMethods.gbDBExists(oClientInfo, "PendingDeleteItemID", "tdExchangePendingDeletes",
@@ -954,7 +954,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 					"  COLLATE Latin1_General_CS_AS " +
 					"  AND Entity='Appointment' " +
 					" AND ExchangeConnectionID=" + rsExchangeRecordItems["ExchangeConnectionID"].lValue,
-					PublicEnums.wfEnumDataSources.Server))
+					PublicEnums.wfEnumDataSources.wfDataSourceData))
 				{
 					Int32 lPendingDeleteItemID = RecordID.glGetNextRecordID(oClientInfo, "tdExchangePendingDeletes");
 					DataMethods2.glDBExecute(oClientInfo, 
@@ -980,7 +980,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 				Recordset rsPendingDeletes =
 					DataMethods.grsGetDBRecordset(moClientInfo, "PendingDeleteItemID,DeletedExchangeItemID",
 					"tdExchangePendingDeletes", "Entity='Appointment' AND ExchangeConnectionID=" + mlConnectionID,
-					"", "",PublicEnums.wfEnumDataSources.Server);
+					"", "",PublicEnums.wfEnumDataSources.wfDataSourceData);
 				// Each pending row is handled on its own; a failure keeps that row for the next
 				// run.
 				while (!rsPendingDeletes.EOF)

@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
               #region ... auf Verbindungen testen und überspringen falls inaktiv ist
               bool bOwnerUserInActive = DataMethods.gbGetDBValue(oClientInfo, "InActive", "tsUsers", "UserName=" + sOwnerUserInitial.gs2Sql(), false);
               if (!bOwnerUserInActive)
-                bOwnerUserInActive = !DataMethods.gbDBExists(oClientInfo, "DatabaseName", "tsUserDatabases", "UserID=" + sOwnerUserInitial.gs2Sql() + " AND DatabaseName=" + sDBname.gs2Sql(), PublicEnums.wfEnumDataSources.wfSystemMaster );
+                bOwnerUserInActive = !DataMethods.gbDBExists(oClientInfo, "DatabaseName", "tsUserDatabases", "UserID=" + sOwnerUserInitial.gs2Sql() + " AND DatabaseName=" + sDBname.gs2Sql(), PublicEnums.wfEnumDataSources.wfDataSourceData );
               #endregion
               if (!bOwnerUserInActive)
               {

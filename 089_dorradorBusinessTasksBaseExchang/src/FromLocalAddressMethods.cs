@@ -110,7 +110,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
              "LEFT JOIN TdExchangeRecordItems eriContact ON ea.ContactID=eriContact.RecordID AND eriContact.EntityID=1050 " +
              " AND eriContact.ExchangeConnectionID IN (" + lConnectionID + ")" + StringFunctions.vbCrLf(),
              sWhere,
-             "", "", PublicEnums.wfEnumDataSources.Derived);
+             "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
          while (!rsAddress.EOF)
          {
            DynamicObject oDynObjAddress = new DynamicObject();

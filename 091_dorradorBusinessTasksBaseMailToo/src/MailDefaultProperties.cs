@@ -104,19 +104,19 @@ namespace dorrador.BusinessTasks.Base.MailTools
     {
       // Values are inlined as SQL literals through gs2Sql instead of being bound as parameters.
       string sClause = "PropertyName="+sPropertyName.gs2Sql()+" AND UserID="+sUser.gs2Sql();
-      return Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", sClause, "", Sys.Data.PublicEnums.wfEnumDataSources.PreferMySqlServer);
+      return Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", sClause, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
     }
 
     public static int glGetMailDefaultProperty(ClientInfo oClientInfo, string sUser, string sPropertyName)
     {
       string sClause = "PropertyName=" + sPropertyName.gs2Sql() + " AND UserID=" + sUser.gs2Sql();
       // 0 is passed as the fallback value.
-      return Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", sClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.PreferMySqlServer);
+      return Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", sClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
     }
     public static string gsGetMailDefaultProperty(ClientInfo oClientInfo, string sPropertyName)
     {
       string sClause = "PropertyName=" + sPropertyName.gs2Sql() + " AND UserID=" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql();
-      return Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", sClause, "", Sys.Data.PublicEnums.wfEnumDataSources.PreferMySqlServer);
+      return Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", sClause, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
     }
 
     public string gsGetDefaultEditStyleCSS()

@@ -186,7 +186,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
             // or BCC address.
             if (oSaveParams.bSend && !bValidMail)
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Sie müssen in die Felder 'An','CC' oder 'BCC' mindestens einen Namen eingeben."), "", wfEnumErrorTypes.ErrInformation, 0);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Sie müssen in die Felder 'An','CC' oder 'BCC' mindestens einen Namen eingeben."), "", wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
@@ -293,7 +293,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
                     // placeholders in the content are filled.
                     if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "MailTools", "SendManual", Convert.ToString(oSaveParams.lMailID), oParams, ref sErr))
                     {
-                        oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.ErrInformation, 0);
+                        oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.wfErrorTypeError, 0);
                         return false;
                     }
 
@@ -329,7 +329,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
                         // Rebex is used when the mail is encrypted, or when signed with both a
                         // certificate and a password, or when the global MailSendUseRebex default
                         // is set; otherwise the plain EmailClient sends it.
-                        EmailClient oEmail = ((!(!bEncrypt && (lCertificateID <= 0 || string.IsNullOrEmpty(sPWD))) || DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='MailSendUseRebex' AND UserID='ALL'", false, wfEnumDataSources.DataDB))) ? new EmailClientRebex() : new EmailClient();
+                        EmailClient oEmail = ((!(!bEncrypt && (lCertificateID <= 0 || string.IsNullOrEmpty(sPWD))) || DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='MailSendUseRebex' AND UserID='ALL'", false, wfEnumDataSources.wfDataSourceData))) ? new EmailClientRebex() : new EmailClient();
 
                         oEmail.lOutgoingMailFolder = lOutgoing;
                         oEmail.sFrom = oMail.sFrom;
@@ -404,7 +404,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 
                     // Contacts are skipped for private mails only when the global
                     // NotCreateContactForPrivateMails default is set.
-                    bool bNotCreateContactForPrivateMails = oMail.lMailPermission == wfEnumMailPermission.MailPermissionPrivate && DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID = 'ALL' AND PropertyName='NotCreateContactForPrivateMails'", false, wfEnumDataSources.DataDB);
+                    bool bNotCreateContactForPrivateMails = oMail.lMailPermission == wfEnumMailPermission.MailPermissionPrivate && DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID = 'ALL' AND PropertyName='NotCreateContactForPrivateMails'", false, wfEnumDataSources.wfDataSourceData);
 
                     if (lRet && oSaveParams.sContactDesc.bIsNotNullOrEmpty() && !bNotCreateContactForPrivateMails)
                     {
@@ -416,7 +416,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
                         else
                             sMailText = oMail.sContentBody("text/plain");
 
-                        bool bOnlyOneContact = DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID = 'ALL' AND PropertyName='OnlyOneContact'", false, wfEnumDataSources.DataDB);
+                        bool bOnlyOneContact = DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID = 'ALL' AND PropertyName='OnlyOneContact'", false, wfEnumDataSources.wfDataSourceData);
 
                         // The address IDs are recorded only when OnlyOneContact is set. Without
                         // it, an address that appears in To, CC and BCC gets one contact per
@@ -521,7 +521,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
                             DynamicObject oAsyncMove = new DynamicObject();
                             oAsyncMove.set_Prop("Move", lOutgoing);
 
-                            string sServer = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", "PropertyName='Server' AND MailFolderID=" + lFolderID, "", wfEnumDataSources.DataDB);
+                            string sServer = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", "PropertyName='Server' AND MailFolderID=" + lFolderID, "", wfEnumDataSources.wfDataSourceData);
 
                             // Only for servers whose name contains ".office" is the copy folder
                             // checked against the sending mailbox. The 10000 delay applies only
@@ -529,13 +529,13 @@ namespace dorrador.BusinessTasks.Base.MailTools
                             // case-insensitively in the current culture.
                             if (sServer.ToLower().Contains(".office"))
                             {
-                                int lCopyFolder = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", "PropertyName='RootFolderID' AND MailFolderID=" + lOutgoing, 0, wfEnumDataSources.DataDB);
+                                int lCopyFolder = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", "PropertyName='RootFolderID' AND MailFolderID=" + lOutgoing, 0, wfEnumDataSources.wfDataSourceData);
                                 if (lCopyFolder > 0)
                                 {
-                                    string sOutUser = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", "PropertyName='User' AND MailFolderID=" + lFolderID, "", wfEnumDataSources.DataDB);
+                                    string sOutUser = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", "PropertyName='User' AND MailFolderID=" + lFolderID, "", wfEnumDataSources.wfDataSourceData);
                                     if (!string.IsNullOrEmpty(sOutUser))
                                     {
-                                        string sCopyUser = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", "PropertyName='User' AND MailFolderID=" + lCopyFolder, "", wfEnumDataSources.DataDB);
+                                        string sCopyUser = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", "PropertyName='User' AND MailFolderID=" + lCopyFolder, "", wfEnumDataSources.wfDataSourceData);
                                         if (string.Equals(sOutUser, sCopyUser, StringComparison.CurrentCultureIgnoreCase))
                                         {
                                             // Wenn das Copyfolder im selben Postfach liegt, müssen wir warten bis die Mail auf dem Exchange angekommen ist. 
@@ -613,7 +613,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
             oParams.set_Prop("Mail", oMail);
             if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "MailTools", "SendManual", Convert.ToString(lMailID), oParams, ref sErr))
             {
-                oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.ErrInformation, 0);
+                oClientInfo.oErrors.bAdd(0, sErr, "", wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
@@ -621,7 +621,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
             {            
                 // Here only the global MailSendUseRebex default chooses the transport, because no
                 // signing or encryption options exist for a resend.
-                EmailClient oEmail = (((DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='MailSendUseRebex' AND UserID='ALL'", false, wfEnumDataSources.DataDB))) ? new EmailClientRebex() : new EmailClient());
+                EmailClient oEmail = (((DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='MailSendUseRebex' AND UserID='ALL'", false, wfEnumDataSources.wfDataSourceData))) ? new EmailClientRebex() : new EmailClient());
 
                 oEmail.sFrom = oMail.sFrom;
                 oEmail.sTo = oMail.get_sToWithMailingList(oClientInfo);
@@ -755,7 +755,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
             // The folder ID is set before the stored properties are copied, so a stored property
             // named "FolderID" would replace it. Every other property value is kept as a string.
             DynamicObject oReturn = new DynamicObject();
-            Recordset rsProps = DataMethods.grsGetDBRecordset(oClientInfo, "PropertyName,PropertyValue", "tdMailFolderProperties", "MailFolderID=" + lMailFolderID.ToString(), "", "", wfEnumDataSources.DataDB);
+            Recordset rsProps = DataMethods.grsGetDBRecordset(oClientInfo, "PropertyName,PropertyValue", "tdMailFolderProperties", "MailFolderID=" + lMailFolderID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
 
             oReturn.set_Prop("FolderID", lMailFolderID);
             while (!rsProps.EOF)
@@ -783,7 +783,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
             // A MailID of 0 returns an empty string without a query. Otherwise the type is that of
             // the folder holding the mail.
             if (lMailID != 0)
-                return DataMethods.gsGetDBValue(oClientInfo, "tdMailFolders.MailFolderType", "tdMailFolders inner join tdMailInfos on tdMailFolders.MailFolderID=tdMailInfos.FolderID", "tdMailInfos.MailID=" + lMailID.ToString(), "", wfEnumDataSources.DataDB);
+                return DataMethods.gsGetDBValue(oClientInfo, "tdMailFolders.MailFolderType", "tdMailFolders inner join tdMailInfos on tdMailFolders.MailFolderID=tdMailInfos.FolderID", "tdMailInfos.MailID=" + lMailID.ToString(), "", wfEnumDataSources.wfDataSourceData);
             else
                 return string.Empty;
         }

@@ -29,7 +29,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
                 return lRecordID;
             string sSQL;
             // The user row is read from the system data source, not the client database.
-            Recordset oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsUsers", "UserInitials=" + DataTools.gsStr2Sql(sUser), "", "", PublicEnums.wfEnumDataSources.System);
+            Recordset oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsUsers", "UserInitials=" + DataTools.gsStr2Sql(sUser), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (oRS.EOF)
                 return 0;
             // Both IDs and both numbers are reserved before any insert, because the employee row
@@ -183,7 +183,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
             // its message.
             if (!SysEvents.gbRaiseAfterEventObject(oClientInfo, "MailTools", "AddContact", "", oParams, ref sMessage))
             {
-                oClientInfo.oErrors.bAdd(0, sMessage, "", PublicEnums.wfEnumErrorTypes.Message);
+                oClientInfo.oErrors.bAdd(0, sMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return 0;
             }
             // Returns 0 when no handler set ContactID.
@@ -298,7 +298,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
                     if (!oMail.gbLoadInfo(oClientInfo, lMailID))
                     {
                         sMessage = Dictionary.gsTranslate(oClientInfo, "Die E-Mail konnte nicht geladen werden. Fehler beim Setzen des Nachverfolgungskennzeichens. ID:") + lMailID.ToString();
-                        oClientInfo.oErrors.bAdd(0, sMessage, "", PublicEnums.wfEnumErrorTypes.Message);
+                        oClientInfo.oErrors.bAdd(0, sMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                     sSQL = "INSERT tdMailReads(MailID,UserInitials,PriorityID) VALUES($1$,$2$,$3$)";
@@ -321,7 +321,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
                     if (!oMail.gbLoadInfo(oClientInfo, lMailID))
                     {
                         sMessage = Dictionary.gsTranslate(oClientInfo, "Die E-Mail konnte nicht geladen werden. Fehler beim Aktualisieren des Nachverfolgungskennzeichens. ID:") + lMailID.ToString();
-                        oClientInfo.oErrors.bAdd(0, sMessage, "", PublicEnums.wfEnumErrorTypes.Message);
+                        oClientInfo.oErrors.bAdd(0, sMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                     DataMethods2.glDBUpdate(oClientInfo, "tdMailReads", "PriorityID=" + lPriorityID.ToString(), "MailID=" + lMailID.ToString() + " AND UserInitials=" + DataTools.gsStr2Sql(sUser));
@@ -355,7 +355,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 
                 if (!SysEvents.gbRaiseAfterEventObject(oClientInfo, "Mail", "ChangePrioStatus", Convert.ToString(lMailID), oMail, ref sMessage))
                 {
-                    oClientInfo.oErrors.bAdd(0, sMessage, "", PublicEnums.wfEnumErrorTypes.Message);
+                    oClientInfo.oErrors.bAdd(0, sMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
                 return true;
@@ -559,7 +559,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
                 if (!oMail.gbLoadInfo(oClientInfo, lMailID, false, sUser, false, true))
                 {
                     sMessage = Dictionary.gsTranslate(oClientInfo, "Die E-Mail konnte nicht geladen werden. Fehler beim Setzen des Gelesen-Kennzeichens. ID:") + lMailID.ToString();
-                    oClientInfo.oErrors.bAdd(0, sMessage, "", PublicEnums.wfEnumErrorTypes.Message);
+                    oClientInfo.oErrors.bAdd(0, sMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
                 // tdMailReads holds at most one row per mail and user; an existing row keeps its
@@ -604,7 +604,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
                 // read row is already written and the flag upload already started.
                 if (!SysEvents.gbRaiseAfterEventObject(oClientInfo, "Mail", "ReadMail", lMailID.ToString(), oMail, ref sMessage))
                 {
-                    oClientInfo.oErrors.bAdd(0, sMessage, "", PublicEnums.wfEnumErrorTypes.Message);
+                    oClientInfo.oErrors.bAdd(0, sMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
             }

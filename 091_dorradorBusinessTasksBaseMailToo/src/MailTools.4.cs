@@ -201,7 +201,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			sContent = StringFunctions.Replace(sContent, "$5$", DataTypeFunctions.gsCStr(DateTime.Now), true);
 
 			// The mail client class depends on the server-wide MailSendUseRebex property.
-			EmailClient oEmailClient = (DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='MailSendUseRebex' AND UserID='ALL'", false, PublicEnums.wfEnumDataSources.dsServer) ? (EmailClient)new EmailClientRebex() : (EmailClient)new EmailClient());
+			EmailClient oEmailClient = (DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='MailSendUseRebex' AND UserID='ALL'", false, PublicEnums.wfEnumDataSources.wfDataSourceData) ? (EmailClient)new EmailClientRebex() : (EmailClient)new EmailClient());
 
 			oEmailClient.sTo = oMail.oNotifyAddress.sEMail;
 			oEmailClient.sFrom = oAddress.sEMail;
@@ -237,7 +237,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			string sAddressCC = "";
 			string sAddressBCC = "";
 
-			rsMailingList = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdMailingLists", "MailFolderID=" + oMail.lFolderID.ToString(), "", "", PublicEnums.wfEnumDataSources.dsServer);
+			rsMailingList = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdMailingLists", "MailFolderID=" + oMail.lFolderID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// Every mailing list bound to the mail's folder produces its own new mail, sent by
 			// gbSaveMail. The address strings are reset on each pass so recipients from one list
@@ -248,7 +248,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 				sAddressCC = "";
 				sAddressBCC = "";
 
-				bUseMailingList = DataTypeFunctions.gbCBool(DataMethods.gsGetDBValueCache(oclientinfo, "UseMailingListAsFrom", "tdMailingLists", "MailingListID=" + rsMailingList.get_Item("MailingListID").lValue.ToString(), "", PublicEnums.wfEnumDataSources.dsServer));
+				bUseMailingList = DataTypeFunctions.gbCBool(DataMethods.gsGetDBValueCache(oclientinfo, "UseMailingListAsFrom", "tdMailingLists", "MailingListID=" + rsMailingList.get_Item("MailingListID").lValue.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData));
 				// When the list is configured to act as sender, its own address and alias replace
 				// the original sender.
 				if (bUseMailingList)

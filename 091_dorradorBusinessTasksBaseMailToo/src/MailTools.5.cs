@@ -64,13 +64,13 @@ namespace dorrador.BusinessTasks.Base.MailTools
 		/// </summary>
 		public static bool gbHasReferences(ClientInfo oClientInfo, int lMailID)
 		{
-			bool bHasRef = DataMethods.gbDBExists(oClientInfo, "ContactID", "tdSalesContacts", "ReferenceType='EMail' AND ReferenceID=" + lMailID.ToString(), PublicEnums.wfEnumDataSources.wfDataCache);
+			bool bHasRef = DataMethods.gbDBExists(oClientInfo, "ContactID", "tdSalesContacts", "ReferenceType='EMail' AND ReferenceID=" + lMailID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (bHasRef)
 				return bHasRef;
-			bHasRef = DataMethods.gbDBExists(oClientInfo, "PosID", "tdSupportCasePos", "MailID=" + lMailID.ToString(), PublicEnums.wfEnumDataSources.wfDataCache);
+			bHasRef = DataMethods.gbDBExists(oClientInfo, "PosID", "tdSupportCasePos", "MailID=" + lMailID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (bHasRef)
 				return bHasRef;
-			bHasRef = DataMethods.gbDBExists(oClientInfo, "PosID", "tdSupportCasePos", "SendMailID=" + lMailID.ToString(), PublicEnums.wfEnumDataSources.wfDataCache);
+			bHasRef = DataMethods.gbDBExists(oClientInfo, "PosID", "tdSupportCasePos", "SendMailID=" + lMailID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (bHasRef)
 				return bHasRef;
 		
@@ -92,7 +92,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 				oMail.lPriority = dorrador.Sys.Email.wfEnumImportance.wfMailNormalPriority;
 
 				//Absender bei neuen Mails initialisieren
-				oMail.lMailPermission = (wfEnumMailPermission)DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='DefaultMailPermission' and UserID=" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataCache);
+				oMail.lMailPermission = (wfEnumMailPermission)DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='DefaultMailPermission' and UserID=" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 				oMail.oFrom.SetDefaultFrom(oClientInfo, oClientInfo.oClientProperties.sCurrentUser);
 			}
 
@@ -765,7 +765,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 					string sSQL = "PropertyName='NotShowMailAddress' AND UserID=" + oclientinfo.oClientProperties.sCurrentUser.gs2Sql();
 					// In link mode, the user setting NotShowMailAddress shows only the alias. The
 					// read-only branch ignores this setting.
-					bool bHideAddress = DataTypeFunctions.gbCBool(DataMethods.gsGetDBValueCache(oclientinfo, "PropertyValue", "tdMailDefaultProperties", sSQL, "", PublicEnums.wfEnumDataSources.wfDataCache));
+					bool bHideAddress = DataTypeFunctions.gbCBool(DataMethods.gsGetDBValueCache(oclientinfo, "PropertyValue", "tdMailDefaultProperties", sSQL, "", PublicEnums.wfEnumDataSources.wfDataSourceData));
 					if (bHideAddress)
 					{
 						sTemp = StringFunctions.Replace(sTemp, "$1$", XmlFunctions.gsXMLEncode(oAddress.sEMailAlias));

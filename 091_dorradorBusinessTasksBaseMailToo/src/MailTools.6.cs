@@ -417,11 +417,11 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			//MailAbsender aus Template holen		
 			if (oSendParams.lTemplateID > 0 && oSendParams.sFixFrom.bIsNullOrEmpty())
 			{
-				sMailTemplateFrom = DataMethods.gsGetDBValue(oClientInfo, "MailTemplateFrom", "tdMailTemplates", "MailTemplateID=" + oSendParams.lTemplateID, "", wfEnumDataSources.EDklient);
+				sMailTemplateFrom = DataMethods.gsGetDBValue(oClientInfo, "MailTemplateFrom", "tdMailTemplates", "MailTemplateID=" + oSendParams.lTemplateID, "", wfEnumDataSources.wfDataSourceData);
 				if (!string.IsNullOrEmpty(sMailTemplateFrom))
 				{
 					sFrom = sMailTemplateFrom;
-					sFromAlias = DataMethods.gsGetDBValue(oClientInfo, "MailTemplateFromAlias", "tdMailTemplates", "MailTemplateID=" + oSendParams.lTemplateID, "", wfEnumDataSources.EDklient);
+					sFromAlias = DataMethods.gsGetDBValue(oClientInfo, "MailTemplateFromAlias", "tdMailTemplates", "MailTemplateID=" + oSendParams.lTemplateID, "", wfEnumDataSources.wfDataSourceData);
 				}
 			}
 
@@ -437,7 +437,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 					// An outgoing folder with this EMail property exists but was not usable here,
 					// so the task text tells the user to make it public. The task is only raised
 					// for template mails.
-					int lFolderID = DataMethods.glGetDBValue(oClientInfo, "f.MailFolderID", "tdMailFolders f inner join tdMailFolderProperties p on f.MailFolderID=p.MailFolderID", "f.MailFolderType='mfOutgoing' AND p.PropertyName='EMail' AND p.PropertyValue=" + sFrom.gs2Sql(), 0, wfEnumDataSources.EDklient);
+					int lFolderID = DataMethods.glGetDBValue(oClientInfo, "f.MailFolderID", "tdMailFolders f inner join tdMailFolderProperties p on f.MailFolderID=p.MailFolderID", "f.MailFolderType='mfOutgoing' AND p.PropertyName='EMail' AND p.PropertyValue=" + sFrom.gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
 					if (lFolderID > 0) {
 						string sCurrentUser = oClientInfo.oClientProperties.sCurrentUser;
 						// Requests from the "shop" user cannot receive tasks themselves, so the
@@ -448,17 +448,17 @@ namespace dorrador.BusinessTasks.Base.MailTools
 						if (!string.IsNullOrEmpty(sCurrentUser)) {
 							// An open task with the same command, user and creator is reused, so
 							// repeated failures do not pile up duplicate tasks.
-							int lTaskID = DataMethods.glGetDBValue(oClientInfo, "TaskID", "tsTasks", "TaskDone=0 AND TaskType=2 AND TaskCommand='IncomeFolders;" + lFolderID + "' AND UserName=" + sCurrentUser.gs2Sql() + " AND CreatorName=" + sCurrUser.gs2Sql(), 0, wfEnumDataSources.EDklient);
+							int lTaskID = DataMethods.glGetDBValue(oClientInfo, "TaskID", "tsTasks", "TaskDone=0 AND TaskType=2 AND TaskCommand='IncomeFolders;" + lFolderID + "' AND UserName=" + sCurrentUser.gs2Sql() + " AND CreatorName=" + sCurrUser.gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
 							var oTask = new dorrador.BusinessTasks.Base.General.Task();
 							if (lTaskID == 0) {
-								string sFolderName = DataMethods.gsGetDBValue(oClientInfo, "MailFolderDesc", "tdMailFolders", "MailFolderID=" + lFolderID, "", wfEnumDataSources.EDklient);
+								string sFolderName = DataMethods.gsGetDBValue(oClientInfo, "MailFolderDesc", "tdMailFolders", "MailFolderID=" + lFolderID, "", wfEnumDataSources.wfDataSourceData);
 								
-								string sOwner = DataMethods.gsGetDBValue(oClientInfo, "Owner", "tdMailFolders", "MailFolderID=" + lFolderID, "", wfEnumDataSources.EDklient);
+								string sOwner = DataMethods.gsGetDBValue(oClientInfo, "Owner", "tdMailFolders", "MailFolderID=" + lFolderID, "", wfEnumDataSources.wfDataSourceData);
 								// Owner holds initials. When no user row matches, the initials
 								// themselves are used as the name.
-								string sOwnerName = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsDatabaseUsers", "UserInitials=" + sOwner.gs2Sql(), sOwner, wfEnumDataSources.EDklient);
+								string sOwnerName = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsDatabaseUsers", "UserInitials=" + sOwner.gs2Sql(), sOwner, wfEnumDataSources.wfDataSourceData);
 
-								string sTemplateName = DataMethods.gsGetDBValue(oClientInfo, "MailTemplateName", "tdMailTemplates", "MailTemplateID=" + oSendParams.lTemplateID, "", wfEnumDataSources.EDklient);
+								string sTemplateName = DataMethods.gsGetDBValue(oClientInfo, "MailTemplateName", "tdMailTemplates", "MailTemplateID=" + oSendParams.lTemplateID, "", wfEnumDataSources.wfDataSourceData);
 
 								string sTaskText = Dictionary.gsTranslate(oClientInfo, "Mailvorlage '$1' konnte von User '$2' nicht mit dem Absender '$3' versendet werden, da das Ausgangspostfach dem Benutzer '$4' zugeordnet ist. Das Ausgangspostfach '$5' bitte im Dialog 'Postfächer' auf 'Öffentlich' stellen.");
 								sTaskText = sTaskText.Replace("$1", sTemplateName);
@@ -526,7 +526,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			string sContactTopic = "";
 			string sContactDesc = "";
 			string sResult2 = "";
-			Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, "CreateContact,ContactDesc,ContactResult,ContactTopic,ContactType", "tdMailTemplates", "MailTemplateID=" + oSendParams.lTemplateID, "", "", wfEnumDataSources.EDklient);
+			Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, "CreateContact,ContactDesc,ContactResult,ContactTopic,ContactType", "tdMailTemplates", "MailTemplateID=" + oSendParams.lTemplateID, "", "", wfEnumDataSources.wfDataSourceData);
 			if (!oRs.EOF)
 			{
 				// Contact fields stay empty unless the template has CreateContact set. gbSaveMail
@@ -542,7 +542,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 
 			string sDocIDs = oSendParams.sDocIDs;
 			// reference-docs
-			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "DocumentID", "tdDocumentReferences", "TypeID=24 AND ReferenceID=" + oSendParams.lTemplateID, "", "", wfEnumDataSources.EDklient);
+			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "DocumentID", "tdDocumentReferences", "TypeID=24 AND ReferenceID=" + oSendParams.lTemplateID, "", "", wfEnumDataSources.wfDataSourceData);
 			while (!oRs.EOF)
 			{
 				if (sDocIDs.bIsNotNullOrEmpty()) sDocIDs += ",";

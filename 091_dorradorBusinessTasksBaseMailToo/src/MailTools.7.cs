@@ -33,12 +33,12 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 			string							sOrderNumber;
 
 			if(sEntity == "SalesOrders") {
-				sLanguage							= DataMethods.gsGetDBValue(oClientInfo, "Language", "tdSalesOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.Database);
-				sOrderNumber						= DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.Database);
+				sLanguage							= DataMethods.gsGetDBValue(oClientInfo, "Language", "tdSalesOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				sOrderNumber						= DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			}
 			else {
-				sLanguage							= DataMethods.gsGetDBValue(oClientInfo, "Language", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.Database);
-				sOrderNumber						= DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.Database);
+				sLanguage							= DataMethods.gsGetDBValue(oClientInfo, "Language", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				sOrderNumber						= DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			}
 
 			return goMailTemplateData(oClientInfo, sEntity, sLanguage, sOrderNumber, lOrderID);
@@ -205,10 +205,10 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 				if(oParams.bFixMailReceiver) {
 					switch (oParams.sEntity) {
 						case "SalesOrders":
-							sOrderNumber			= DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.Database);
+							sOrderNumber			= DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 							break;
 						case "PurchaseOrders":
-							sOrderNumber			= DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.Database);
+							sOrderNumber			= DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 							break;
 						default:
 							sOrderNumber			= "";
@@ -217,7 +217,7 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 				}
 				else if(oParams.sEntity == "SalesOrders") {
 					// Auftrag
-					sLanguage							= DataMethods.gsGetDBValue(oClientInfo, "Language", "tdSalesOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.Database);
+					sLanguage							= DataMethods.gsGetDBValue(oClientInfo, "Language", "tdSalesOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					// Adress-ID, Kontakt-ID und E-Mail-Adresse des Empfängers ermitteln
 					gbGetSalesOrderReceiverEMail(oClientInfo, lOrderID, ref lAddressID, ref lContactID, ref sTo);
@@ -245,7 +245,7 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 
 						if(lngRepresentativeAddressID > 0) {
 							string sTempTo;
-							sTempTo = DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdAddresses", "AddressID = " + lngRepresentativeAddressID,"", PublicEnums.wfEnumDataSources.Database);
+							sTempTo = DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdAddresses", "AddressID = " + lngRepresentativeAddressID,"", PublicEnums.wfEnumDataSources.wfDataSourceData);
 							if(sTempTo.bIsNotNullOrEmpty()) {
 								// Recipient entries use the form address$,$AddressID$,$ContactID.
 								// A value of 1 puts the representative in CC and any other
@@ -267,18 +267,18 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 				}
 				else if(oParams.sEntity == "PurchaseOrders") {
 					// Einkaufsauftrag
-					if(sLanguage.bIsNullOrEmpty()) sLanguage = DataMethods.gsGetDBValue(oClientInfo, "Language", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.Database);
+					if(sLanguage.bIsNullOrEmpty()) sLanguage = DataMethods.gsGetDBValue(oClientInfo, "Language", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					// A purchase order supplies address and contact only when none were passed in.
 					// The values from the first order are then kept for the rest of the batch.
 					if(lAddressID == 0) {
-						lAddressID					= DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString(), 0, PublicEnums.wfEnumDataSources.Database);
-						lContactID					= DataMethods.glGetDBValue(oClientInfo, "ContactID", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString(), 0, PublicEnums.wfEnumDataSources.Database);
+						lAddressID					= DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+						lContactID					= DataMethods.glGetDBValue(oClientInfo, "ContactID", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					}
 				}
 				else if(oParams.sEntity == "Reminder") {
 					// Mahnungen
-					if(lAddressID == 0) lAddressID		= DataMethods.glGetDBValue(oClientInfo, "c.AddressID", "tdReminderResults r INNER JOIN tdCustomers c ON r.CustomerID=c.CustomerID", "r.ReminderID=" + lOrderID.ToString(), 0, PublicEnums.wfEnumDataSources.Database);
+					if(lAddressID == 0) lAddressID		= DataMethods.glGetDBValue(oClientInfo, "c.AddressID", "tdReminderResults r INNER JOIN tdCustomers c ON r.CustomerID=c.CustomerID", "r.ReminderID=" + lOrderID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 				}
 				else {
 					// Any other entity carries no recipient data from its order, so address,
@@ -359,15 +359,15 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 					// Spaces are removed so the order number can serve as the temporary file name.
 					if(sOrderNumber.bIsNotNullOrEmpty()) sMailPath = sMailPath + "\\" + sOrderNumber.Replace(" ", "") + ".pdf";
 					else if(oParams.sEntity == "Reminder") {
-						int lReminderCustomerID			= DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdReminderResults", "ReminderID=" + lOrderID.ToString(), 0, PublicEnums.wfEnumDataSources.Database);
+						int lReminderCustomerID			= DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdReminderResults", "ReminderID=" + lOrderID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-						lAddressID						= DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + lReminderCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.Database);
+						lAddressID						= DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + lReminderCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-						int lLevelID					= DataMethods.glGetDBValue(oClientInfo, "LevelID", "tdReminderResults", "ReminderID=" + lOrderID.ToString(), 0, PublicEnums.wfEnumDataSources.Database);
+						int lLevelID					= DataMethods.glGetDBValue(oClientInfo, "LevelID", "tdReminderResults", "ReminderID=" + lOrderID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-						sLanguage						= DataMethods.gsGetDBValue(oClientInfo, "Language", "tdReminderResults", "ReminderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.Database);
+						sLanguage						= DataMethods.gsGetDBValue(oClientInfo, "Language", "tdReminderResults", "ReminderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-						sOrderNumber					= DataMethods.gsGetDBValue(oClientInfo, "Title", "tdReminderTexts", "LevelID=" + lLevelID.ToString() + " AND Language=" + DataTools.gsStr2Sql(sLanguage), "", PublicEnums.wfEnumDataSources.Database);
+						sOrderNumber					= DataMethods.gsGetDBValue(oClientInfo, "Title", "tdReminderTexts", "LevelID=" + lLevelID.ToString() + " AND Language=" + DataTools.gsStr2Sql(sLanguage), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 						// Path and extension characters are stripped so the reminder title can be
 						// used as a file name. An empty result falls back to "Reminder".

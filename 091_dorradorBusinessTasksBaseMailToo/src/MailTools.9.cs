@@ -22,13 +22,13 @@ namespace dorrador.BusinessTasks.Base.MailTools
 		{
 			// An empty or missing service URL means mail sending is not configured; false is
 			// returned without logging.
-			string sUrl = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "SettingValue", "tsSettings", "Setting='DorradorMailServiceURL'", "", PublicEnums.wfEnumDataSources.System);
+			string sUrl = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "SettingValue", "tsSettings", "Setting='DorradorMailServiceURL'", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (string.IsNullOrWhiteSpace(sUrl))
 			{
 				return false;
 			}
 
-			string sPassword = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "SettingValue", "tsSettings", "Setting='DorradorMailServicePW'", "", PublicEnums.wfEnumDataSources.System);
+			string sPassword = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "SettingValue", "tsSettings", "Setting='DorradorMailServicePW'", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			dorrador.BusinessTasks.Base.MailTools.DorradorMailService.MailService _MailService = new dorrador.BusinessTasks.Base.MailTools.DorradorMailService.MailService();
 			_MailService.Url = sUrl;
@@ -89,7 +89,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 		private bool mbActionMoveToFolder(ClientInfo oClientInfo, EMail oMail, int lMailRuleID, string sMailActionName)
 		{
 			// A missing FolderID property yields 0, which is passed to gbMoveMail unchanged.
-			int lFolderID = DataMethods.glGetDBValue(oClientInfo, "ActionProp", "tdMailRuleActionProperties", "MailRuleID=" + lMailRuleID.ToString() + " AND MailActionName=" + DataTools.gsStr2Sql(sMailActionName) + " AND ActionName='FolderID'", 0, PublicEnums.wfEnumDataSources.Local);
+			int lFolderID = DataMethods.glGetDBValue(oClientInfo, "ActionProp", "tdMailRuleActionProperties", "MailRuleID=" + lMailRuleID.ToString() + " AND MailActionName=" + DataTools.gsStr2Sql(sMailActionName) + " AND ActionName='FolderID'", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			return oMail.gbMoveMail(oClientInfo, lFolderID);
 		}
@@ -101,7 +101,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 		{
 			int lAddressID, lContactID;
 
-			int lNoNewsletters = DataMethods.glGetDBValue(oClientInfo, "ActionProp", "tdMailRuleActionProperties", "MailRuleID=" + lMailRuleID.ToString() + " AND MailActionName=" + DataTools.gsStr2Sql(sMailActionName) + " AND ActionName='NoNewsletters'", 0, PublicEnums.wfEnumDataSources.Local);
+			int lNoNewsletters = DataMethods.glGetDBValue(oClientInfo, "ActionProp", "tdMailRuleActionProperties", "MailRuleID=" + lMailRuleID.ToString() + " AND MailActionName=" + DataTools.gsStr2Sql(sMailActionName) + " AND ActionName='NoNewsletters'", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			lAddressID = oMail.oFrom.lAddressID;
 			lContactID = oMail.oFrom.lContactID;

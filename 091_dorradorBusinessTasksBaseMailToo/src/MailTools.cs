@@ -142,7 +142,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
             // ignored.
             rsProperties = DataMethods.grsGetDBRecordset(oClientInfo, "PropertyName,PropertyValue",
                 "tdMailDefaultProperties", "UserID=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser),
-                "", "", PublicEnums.wfEnumDataSources.wfDSDirectDB);
+                "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsProperties.EOF)
             {
                 switch (rsProperties["PropertyName"].sValue)
@@ -399,7 +399,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
             DeliveryNotificationOptions oOptions = DeliveryNotificationOptions.None;
             Recordset rsSettings = DataMethods.grsGetDBRecordset(oClientInfo, "PropertyName,PropertyValue",
                 "tdMailDefaultProperties", "PropertyName IN ('DeliveryNotificationOnFailure','DeliveryNotificationOnSuccess','DeliveryNotificationDelay') AND UserID=" + sOwner.gs2Sql(),
-                "", "", PublicEnums.wfEnumDataSources.wfDSDirectDB);
+                "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Unknown property names cannot occur here because the query filters to three names.
             // The switch still ignores anything else.
             while (!rsSettings.EOF)
@@ -435,12 +435,12 @@ namespace dorrador.BusinessTasks.Base.MailTools
             // another user's folder uses that user's defaults. The current user is passed along
             // with the lookup.
             string sOwner = DataMethods.gsGetDBValueCache(oClientInfo, "Owner", "tdMailFolders",
-                "MailFolderID=" + lFolderID, oClientInfo.oClientProperties.sCurrentUser, PublicEnums.wfEnumDataSources.wfDSDirectDB);
+                "MailFolderID=" + lFolderID, oClientInfo.oClientProperties.sCurrentUser, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             Recordset rsSettings = DataMethods.grsGetDBRecordset(oClientInfo, "PropertyName,PropertyValue", "tdMailDefaultProperties",
                 "PropertyName IN ('DispositionNotification','DeliveryNotificationOnFailure','DeliveryNotificationOnSuccess','DeliveryNotificationDelay') " +
                 "AND UserID=" + sOwner.gs2Sql(),
-                "", "", PublicEnums.wfEnumDataSources.wfDSDirectDB);
+                "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The ref flags are never reset here. A setting that has no row for the owner keeps
             // whatever value the caller passed in, so callers must set their defaults before
             // calling.

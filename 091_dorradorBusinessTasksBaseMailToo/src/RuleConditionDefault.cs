@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 
 			// A missing property row yields an empty search text, and the match result then
 			// depends on how InStr treats an empty needle.
-			sText = DataMethods.gsGetDBValue(oClientInfo, "ConditionProp", "tdMailRuleConditionProperties", "MailRuleID=" + lMailRuleID + " AND MailConditionName=" + DataTools.gsStr2Sql(sMailConditionName) + " AND ConditionName='Subject'", "", PublicEnums.wfEnumDataSources.dsMaintable);
+			sText = DataMethods.gsGetDBValue(oClientInfo, "ConditionProp", "tdMailRuleConditionProperties", "MailRuleID=" + lMailRuleID + " AND MailConditionName=" + DataTools.gsStr2Sql(sMailConditionName) + " AND ConditionName='Subject'", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// Substring search with the final argument false, so "Invoice" matches a subject like
 			// "Re: Invoice 42".
@@ -65,9 +65,9 @@ namespace dorrador.BusinessTasks.Base.MailTools
 
 			// The stored value "-1" means the rule requires linked sales contacts; any other
 			// value, including a missing row, requires none.
-			sHasSalesContacts = DataMethods.gsGetDBValue(oClientInfo, "ConditionProp", "tdMailRuleConditionProperties", "MailRuleID=" + lMailRuleID + " AND MailConditionName=" + DataTools.gsStr2Sql(sMailConditionName) + " AND ConditionName='HasSalesContacts'", "", PublicEnums.wfEnumDataSources.dsMaintable);
+			sHasSalesContacts = DataMethods.gsGetDBValue(oClientInfo, "ConditionProp", "tdMailRuleConditionProperties", "MailRuleID=" + lMailRuleID + " AND MailConditionName=" + DataTools.gsStr2Sql(sMailConditionName) + " AND ConditionName='HasSalesContacts'", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-			lCount = DataMethods.glGetDBCount(oClientInfo, "tdSalesContacts", "Referencetype='EMail' and ReferenceID=" + oMail.lMailID, "*", PublicEnums.wfEnumDataSources.dsMaintable); ;
+			lCount = DataMethods.glGetDBCount(oClientInfo, "tdSalesContacts", "Referencetype='EMail' and ReferenceID=" + oMail.lMailID, "*", PublicEnums.wfEnumDataSources.wfDataSourceData); ;
 
 			// Example: with "-1" and a count of 2 the rule matches, while with "0" the same mail
 			// does not match.
@@ -98,7 +98,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			oParams = new QueryParams("MailRule", lMailRuleID);
 			oParams.AddParamString("ConditionName", sMailConditionName);
 			Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "ConditionName,ConditionProp", "tdMailRuleConditionProperties",
-				"MailRuleID=@MailRule AND MailConditionName=@ConditionName", oParams, "", "", PublicEnums.wfEnumDataSources.dsMaintable);
+				"MailRuleID=@MailRule AND MailConditionName=@ConditionName", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rs.EOF)
 			{
 				switch (rs["ConditionName"].sValue)
@@ -169,7 +169,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			string sVal;
 			XmlDocument oXMLDoc = new XmlDocument();
 
-			sVal = DataMethods.gsGetDBValue(oClientInfo, "ConditionProp", "tdMailRuleConditionProperties", "MailRuleID=" + lMailRuleID + " AND MailConditionName=" + DataTools.gsStr2Sql(sMailConditionName) + " AND ConditionName='AddressFrom'", "", PublicEnums.wfEnumDataSources.dsMaintable);
+			sVal = DataMethods.gsGetDBValue(oClientInfo, "ConditionProp", "tdMailRuleConditionProperties", "MailRuleID=" + lMailRuleID + " AND MailConditionName=" + DataTools.gsStr2Sql(sMailConditionName) + " AND ConditionName='AddressFrom'", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			oXMLDoc = new XmlDocument();
 
@@ -198,10 +198,10 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			int lCount;
 			string sHasSupportCases;
 
-			sHasSupportCases = DataMethods.gsGetDBValue(oClientInfo, "ConditionProp", "tdMailRuleConditionProperties", "MailRuleID=" + lMailRuleID + " AND MailConditionName=" + DataTools.gsStr2Sql(sMailConditionName) + " AND ConditionName='HasSupportCases'", "", PublicEnums.wfEnumDataSources.dsMaintable);
+			sHasSupportCases = DataMethods.gsGetDBValue(oClientInfo, "ConditionProp", "tdMailRuleConditionProperties", "MailRuleID=" + lMailRuleID + " AND MailConditionName=" + DataTools.gsStr2Sql(sMailConditionName) + " AND ConditionName='HasSupportCases'", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// Counts distinct cases where the mail was either received or sent by a case position.
-			lCount = DataMethods.glGetDBCount(oClientInfo, "tdSupportCasePos", "MailID=" + oMail.lMailID + " OR SendMailID=" + oMail.lMailID, "DISTINCT CaseID", PublicEnums.wfEnumDataSources.dsMaintable); ;
+			lCount = DataMethods.glGetDBCount(oClientInfo, "tdSupportCasePos", "MailID=" + oMail.lMailID + " OR SendMailID=" + oMail.lMailID, "DISTINCT CaseID", PublicEnums.wfEnumDataSources.wfDataSourceData); ;
 
 			// Same rule as for sales contacts: "-1" requires at least one case, and any other
 			// value requires none.

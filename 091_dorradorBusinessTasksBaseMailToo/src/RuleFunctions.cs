@@ -90,7 +90,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 		{
 			string sSql;
 
-			if (DataMethods.gbDBExists(oClientInfo, "MailRuleID", "tdMailRuleConditions", "MailRuleID= " + lMailRuleID + " AND MailConditionName= " + DataTools.gsStr2Sql(sConditionName), PublicEnums.wfEnumDataSources.dsMaintable) == true)
+			if (DataMethods.gbDBExists(oClientInfo, "MailRuleID", "tdMailRuleConditions", "MailRuleID= " + lMailRuleID + " AND MailConditionName= " + DataTools.gsStr2Sql(sConditionName), PublicEnums.wfEnumDataSources.wfDataSourceData) == true)
 			{
 				sSql = "MailRuleID=$1$ and MailConditionName=$2$";
 				sSql = StringFunctions.Replace(sSql, "$1$", lMailRuleID);
@@ -117,7 +117,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			if (sPreviewText.Length > 255)
 				sPreviewText = sPreviewText.Substring(0, 255);
 
-			if (DataMethods.gbDBExists(oClientInfo, "MailRuleID", "tdMailRuleConditions", "MailRuleID= " + lMailRuleID + " AND MailConditionName= " + DataTools.gsStr2Sql(sConditionName), PublicEnums.wfEnumDataSources.dsMaintable) == true)
+			if (DataMethods.gbDBExists(oClientInfo, "MailRuleID", "tdMailRuleConditions", "MailRuleID= " + lMailRuleID + " AND MailConditionName= " + DataTools.gsStr2Sql(sConditionName), PublicEnums.wfEnumDataSources.wfDataSourceData) == true)
 			{
 				sSql = "MailRuleID=$1$ and MailConditionName=$2$";
 				sSql = StringFunctions.Replace(sSql, "$1$", lMailRuleID);
@@ -142,7 +142,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 		{
 			string sSql;
 
-			if (DataMethods.gbDBExists(oClientInfo, "MailRuleID", "tdMailRuleActions", "MailRuleID= " + lMailRuleID + " AND MailActionName= " + DataTools.gsStr2Sql(sActionName), PublicEnums.wfEnumDataSources.dsMaintable) == true)
+			if (DataMethods.gbDBExists(oClientInfo, "MailRuleID", "tdMailRuleActions", "MailRuleID= " + lMailRuleID + " AND MailActionName= " + DataTools.gsStr2Sql(sActionName), PublicEnums.wfEnumDataSources.wfDataSourceData) == true)
 			{
 				sSql = "MailRuleID=$1$ and MailActionName=$2$";
 				sSql = StringFunctions.Replace(sSql, "$1$", lMailRuleID);
@@ -165,7 +165,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 		{
 			string sSql;
 
-			if (DataMethods.gbDBExists(oClientInfo, "MailRuleID", "tdMailRuleActions", "MailRuleID= " + lMailRuleID + " AND MailActionName= " + DataTools.gsStr2Sql(sActionName), PublicEnums.wfEnumDataSources.dsMaintable) == true)
+			if (DataMethods.gbDBExists(oClientInfo, "MailRuleID", "tdMailRuleActions", "MailRuleID= " + lMailRuleID + " AND MailActionName= " + DataTools.gsStr2Sql(sActionName), PublicEnums.wfEnumDataSources.wfDataSourceData) == true)
 			{
 				sSql = "MailRuleID=$1$ and MailActionName=$2$";
 				sSql = StringFunctions.Replace(sSql, "$1$", lMailRuleID);
@@ -196,13 +196,13 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			Recordset oRSActions;
 			IMailRuleAction oMailAction = null;
 
-			oRSActions = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdMailRuleActions", "MailRuleID=" + lMailRuleID + " AND UseAction=-1", "", "", PublicEnums.wfEnumDataSources.dsMaintable);
+			oRSActions = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdMailRuleActions", "MailRuleID=" + lMailRuleID + " AND UseAction=-1", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			while (!oRSActions.EOF)
 			{
 				// Action classes are resolved by name from the dictionary table and then created
 				// through reflection.
-				oRSActionDefs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsMailRuleActions", "MailRuleActionName=" + DataTools.gsStr2Sql(oRSActions["MailActionName"].sValue), "", "", PublicEnums.wfEnumDataSources.dsDicttable);
+				oRSActionDefs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsMailRuleActions", "MailRuleActionName=" + DataTools.gsStr2Sql(oRSActions["MailActionName"].sValue), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				if (!oRSActionDefs.EOF)
 					oMailAction = (IMailRuleAction)BasicFunctions.CreateObject(oRSActionDefs["BusinessTask"].sValue, oRSActionDefs["BusinessTaskFullName"].sValue);

@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 						"FolderID=" + lMailFolderID + " and   not ReadDate is null",
 						"",
 						"MailID desc",
-						PublicEnums.wfEnumDataSources.dsMaintable);
+						PublicEnums.wfEnumDataSources.wfDataSourceData);
 					break;
 				case 2://nur ungelesene
 					oRS = DataMethods.grsGetDBRecordset(oClientInfo,
@@ -55,7 +55,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 						"FolderID=" + lMailFolderID + " and ReadDate is null",
 						"",
 						"MailID desc",
-						PublicEnums.wfEnumDataSources.dsMaintable);
+						PublicEnums.wfEnumDataSources.wfDataSourceData);
 					break;
 				default:
 					oRS = DataMethods.grsGetDBRecordset(oClientInfo,
@@ -64,7 +64,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 						"FolderID=" + lMailFolderID,
 						"",
 						"MailID desc",
-						PublicEnums.wfEnumDataSources.dsMaintable);
+						PublicEnums.wfEnumDataSources.wfDataSourceData);
 					break;
 			}
 
@@ -136,7 +136,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 				"MailRuleID in (" + sRuleIDs + ")",
 				"",
 				"",
-				PublicEnums.wfEnumDataSources.dsMaintable);
+				PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			while (!oRS.EOF)
 			{
@@ -146,7 +146,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 					"MailRuleID=" + oRS["MailRuleID"].lValue + " AND UseCondition=-1",
 					"",
 					"",
-					PublicEnums.wfEnumDataSources.dsMaintable);
+					PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				// Conditions are combined with OR: the first condition that matches runs the
 				// actions, and a successful run ends the checks for this rule.
@@ -158,7 +158,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 						"MailRuleConditionName=" + DataTools.gsStr2Sql(oRSConditions["MailConditionName"].sValue),
 						"",
 						"",
-						PublicEnums.wfEnumDataSources.dsDicttable);
+						PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					if (!oRSConditionDef.EOF)
 						oMailCondition = (IMailRuleCondition)BasicFunctions.CreateObject(oRSConditionDef["BusinessTask"].sValue, oRSConditionDef["BusinessTaskFullName"].sValue);

@@ -81,7 +81,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 					"tdSpamFilter",
 					sWhere,
 					oParams,
-					PublicEnums.wfEnumDataSources.dsMaintable) == false)
+					PublicEnums.wfEnumDataSources.wfDataSourceData) == false)
 				{
 					//negative Liste
 					oParams.AddParamInt("Spam", -1);
@@ -90,7 +90,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 						"tdSpamFilter",
 						sWhere,
 						oParams,
-						PublicEnums.wfEnumDataSources.dsMaintable) == true)
+						PublicEnums.wfEnumDataSources.wfDataSourceData) == true)
 					{
 						return true;
 					}
@@ -104,7 +104,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 						"tdSpamSubjectList",
 						sWhere,
 						oParams,
-						PublicEnums.wfEnumDataSources.dsMaintable) == true)
+						PublicEnums.wfEnumDataSources.wfDataSourceData) == true)
 						return true;
 				}
 			}

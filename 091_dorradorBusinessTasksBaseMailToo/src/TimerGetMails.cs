@@ -41,14 +41,14 @@ namespace dorrador.BusinessTasks.Base.MailTools
                 {
                     return;
                 }
-                DataMethods2.glDBUpdate(oClientInfo, "tsDatabases", "LastTimerTick=" + DataTools.gsDateTime2Sql(DateTime.Today.AddDays(2).AddHours(1)) + "", "DatabaseName = " + DataTools.gsStr2Sql(oClientInfo.oClientProperties.get_sCurrentDatabase(false)), PublicEnums.wfEnumDataSources.wfSystemData);
+                DataMethods2.glDBUpdate(oClientInfo, "tsDatabases", "LastTimerTick=" + DataTools.gsDateTime2Sql(DateTime.Today.AddDays(2).AddHours(1)) + "", "DatabaseName = " + DataTools.gsStr2Sql(oClientInfo.oClientProperties.get_sCurrentDatabase(false)), PublicEnums.wfEnumDataSources.wfDataSourceData);
                 return;
             }
             // When MailTimer_WaitForLastTick is "-1", nothing runs until that database tick time
             // has passed.
             if (Settings.gsGetSetting(oClientInfo, "MailTimer_WaitForLastTick", "") == "-1")
             {
-                DateTime dtTick = DataMethods.gdtGetDBValue(oClientInfo, "LastTimerTick", "tsDatabases", "DatabaseName = " + oClientInfo.oClientProperties.get_sCurrentDatabase(false).gs2Sql(), new DateTime(0), PublicEnums.wfEnumDataSources.wfSystemData);
+                DateTime dtTick = DataMethods.gdtGetDBValue(oClientInfo, "LastTimerTick", "tsDatabases", "DatabaseName = " + oClientInfo.oClientProperties.get_sCurrentDatabase(false).gs2Sql(), new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (dtTick > DateTime.Now)
                 {
                     return;

@@ -103,14 +103,14 @@ Public Class UpdateUnits
 		' A unit missing from the new rows counts as deleted. It is deleted only when no type
 		' 2 component position of this product uses it as ComponentPosUnit or as BaseUnit.
 		sCriteria = "ComponentPosTypeID=2 AND ReferenceKeyID=" & lProductID & " AND ComponentPosUnit=" & Sys.Data.DataTools.gsStr2Sql(sUnit)
-		bFound = Sys.Data.DataMethods.gbDBExists(oClientInfo, "ComponentPosID", "tdComponentPos", sCriteria, Sys.Data.PublicEnums.wfEnumDataSources.wfDSCLIENTORSERVER)
+		bFound = Sys.Data.DataMethods.gbDBExists(oClientInfo, "ComponentPosID", "tdComponentPos", sCriteria, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 		If bFound Then
 			sMeldung = Sys.Main.Dictionary.gsTranslate(oClientInfo, "Die Mengeneinheit '$1' wird bei Stücklistenbestandteilen verwendet und kann daher nicht gelöscht werden.")
 			oClientInfo.oErrors.bAdd(Sys.Tools.StringFunctions.Replace(sMeldung, "$1", sUnit, True))
 			Return False
 		Else
 			sCriteria = "ComponentPosTypeID=2 AND ReferenceKeyID=" & lProductID & " AND BaseUnit=" & Sys.Data.DataTools.gsStr2Sql(sUnit)
-			bFound = Sys.Data.DataMethods.gbDBExists(oClientInfo, "ComponentPosID", "tdComponentPos", sCriteria, Sys.Data.PublicEnums.wfEnumDataSources.wfDSCLIENTORSERVER)
+			bFound = Sys.Data.DataMethods.gbDBExists(oClientInfo, "ComponentPosID", "tdComponentPos", sCriteria, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 			If bFound Then
 				sMeldung = Sys.Main.Dictionary.gsTranslate(oClientInfo, "Die Mengeneinheit '$1' wird bei Stücklistenbestandteilen verwendet und kann daher nicht gelöscht werden.")
 				oClientInfo.oErrors.bAdd(Sys.Tools.StringFunctions.Replace(sMeldung, "$1", sUnit, True))
@@ -146,7 +146,7 @@ Public Class UpdateUnits
 		Dim bFound As Boolean
 		
 		SQL = "ProductID=" & lProductID & " AND Unit=" & Sys.Data.DataTools.gsStr2Sql(sUnit)
-		bFound = Sys.Data.DataMethods.gbDBExists(oClientInfo, "Unit", "tdProductUnits", SQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDSCLIENTORSERVER)
+		bFound = Sys.Data.DataMethods.gbDBExists(oClientInfo, "Unit", "tdProductUnits", SQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 		If bFound Then Return True
 		
 		If cConversion = 0 Then
@@ -198,7 +198,7 @@ Public Class WeightUnits
                Case "t"
                    Return cWeight * 1000
                Case Else
-                   Weightunits = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWeightUnits", "UnitName=" & Sys.Data.DataTools.gsStr2Sql(sUnit), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDSCLIENTORSERVER)
+                   Weightunits = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWeightUnits", "UnitName=" & Sys.Data.DataTools.gsStr2Sql(sUnit), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                    If Weightunits.EOF Then
                        gcConvertToKg = 0
                        Exit Function
@@ -245,7 +245,7 @@ Public Class WeightUnits
 			Case "t"
 				Return cKgWeight / 1000
 			Case Else
-				Weightunits = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWeightUnits", "UnitName=" & Sys.Data.DataTools.gsStr2Sql(sUnit), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDSCLIENTORSERVER)
+				Weightunits = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdWeightUnits", "UnitName=" & Sys.Data.DataTools.gsStr2Sql(sUnit), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 				If Weightunits.EOF Then
 					gcConvertKgToUnit = 0
 					Exit Function

@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 int lID = DataTypeFunctions.glCInt(oUpdate.sRecordID);
                 // The current record is excluded by its ID so re-saving a connection does not
                 // collide with its own login name; for a new record the ID converts to 0.
-                if(DataMethods.gbDBExists(oClientInfo, "APIConnectionID", "tdAPIConnections", "APIConnectionID<>" + lID + " AND Loginname=" + DataTools.gsStr2Sql(sLoginName), PublicEnums.wfEnumDataSources.SQLConnection))
+                if(DataMethods.gbDBExists(oClientInfo, "APIConnectionID", "tdAPIConnections", "APIConnectionID<>" + lID + " AND Loginname=" + DataTools.gsStr2Sql(sLoginName), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     oClientInfo.oErrors.bAdd("Dieser Loginname existiert bereits auf einer anderen Verbindung. Bitte vergeben Sie einen eindeutigen Loginnamen.");
                     return false;
@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 string sDB = oClientInfo.oClientProperties.get_sCurrentDatabase(false);
                 // A key is created only when the current database has none, so an existing key is
                 // never replaced.
-                if(!DataMethods.gbDBExists(oClientInfo, "apiDatabaseKey", "tsDatabases","len(isNull(apiDatabaseKey,''))>0  AND DatabaseName=" + DataTools.gsStr2Sql(sDB),PublicEnums.wfEnumDataSources.SystemConnection))
+                if(!DataMethods.gbDBExists(oClientInfo, "apiDatabaseKey", "tsDatabases","len(isNull(apiDatabaseKey,''))>0  AND DatabaseName=" + DataTools.gsStr2Sql(sDB),PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     string sDBKey = msGetPwd();
                     bool bDBKey = false;
@@ -68,14 +68,14 @@ namespace dorrador.BusinessTasks.Base.RestApi
                     // unique across databases.
                     while (!bDBKey)
                     {
-                        if (DataMethods.gbDBExists(oClientInfo, "DatabaseName", "tsDatabases", "apiDatabaseKey=" + DataTools.gsStr2Sql(sDBKey), PublicEnums.wfEnumDataSources.SystemConnection))
+                        if (DataMethods.gbDBExists(oClientInfo, "DatabaseName", "tsDatabases", "apiDatabaseKey=" + DataTools.gsStr2Sql(sDBKey), PublicEnums.wfEnumDataSources.wfDataSourceData))
                             sDBKey = msGetPwd();
                         else
                             bDBKey = true;
                     }
                     // The update condition requires an empty key, so if another process set one
                     // meanwhile, that key stays.
-                    DataMethods2.glDBUpdate(oClientInfo, "tsDatabases", "apiDatabaseKey=" + DataTools.gsStr2Sql(sDBKey), "DatabaseName=" + DataTools.gsStr2Sql(sDB) + " AND isNull(apiDatabaseKey,'')=''", PublicEnums.wfEnumDataSources.SystemConnection);
+                    DataMethods2.glDBUpdate(oClientInfo, "tsDatabases", "apiDatabaseKey=" + DataTools.gsStr2Sql(sDBKey), "DatabaseName=" + DataTools.gsStr2Sql(sDB) + " AND isNull(apiDatabaseKey,'')=''", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
 
 

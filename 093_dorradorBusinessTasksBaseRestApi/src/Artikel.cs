@@ -65,7 +65,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 				// The languages are read once and walked twice, first for the columns and then for
 				// the joins. Both walks must see the same rows, or the column aliases have no
 				// join.
-				if (bOutputLangSpec == true) rsLanguages = DataMethods.grsGetDBRecordset(oClientInfo, "LanguageID", "tdUserLanguages", "", "", "", Sys.Data.PublicEnums.wfEnumDataSources.AppData);
+				if (bOutputLangSpec == true) rsLanguages = DataMethods.grsGetDBRecordset(oClientInfo, "LanguageID", "tdUserLanguages", "", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				// IstWebshopartikel is -1 when the product is listed in tdWebShopProducts, and
 				// NULL otherwise.

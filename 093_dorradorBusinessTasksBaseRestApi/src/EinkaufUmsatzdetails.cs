@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // This checks once per request whether any detail row has variants. The result
                 // decides the column list, the source table and the key, so all three must follow
                 // the same flag.
-                bool bVariantExists = DataMethods.gbDBExists(oClientInfo, "spd.OrderPosid", "tdStatPurchaseDetail spd INNER JOIN tdPurchaseOrderPosVariants sopv ON spd.OrderPosID=sopv.OrderPosID", "", wfEnumDataSources.dbSourceSQL);
+                bool bVariantExists = DataMethods.gbDBExists(oClientInfo, "spd.OrderPosid", "tdStatPurchaseDetail spd INNER JOIN tdPurchaseOrderPosVariants sopv ON spd.OrderPosID=sopv.OrderPosID", "", wfEnumDataSources.wfDataSourceData);
 
                 sCols = "PurchaseDate AS BelegDatum,spd.PurchasePeriod AS Periode,  " + StringFunctions.vbCrLf() +
                     "spd. ProductID AS FK_ArtikelID," + DataTypeFunctions.gsCStr(BasicFunctions.IIf(bVariantExists, "spd.MainVariantID as FK_VarianteID","0 as FK_VarianteID" )) + ", " + StringFunctions.vbCrLf() +

@@ -146,7 +146,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 							int lApiConnectionID = 0;
                             Recordset rs = DataMethods.grsGetDBRecordset(oClient, "APIConnectionID,PasswordHash,ErrCount,ErrDate",
 								"tdAPIConnections", "InActive=0 AND Loginname=" + DataTools.gsStr2Sql(oIdentity.Name),
-								"", "", PublicEnums.wfEnumDataSources.wfConfigData);
+								"", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 							if (!rs.EOF)
 							{
 								lApiConnectionID = rs["APIConnectionID"].lValue;
@@ -208,7 +208,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 									rsConn = DataMethods.grsGetDBRecordset(oClient, "c.Owner,c.DivisionID,Active,Value1,Value2,Value3,c.APIConnectionID" + sAddFields,
 										"tdAPIConnections c INNER JOIN tdAPIConnectionSettings cs ON c.APIConnectionID=cs.APIConnectionID",
 										"DataTypeDesc=" + DataTools.gsStr2Sql(gsGetConfigDataType())
-										+ " AND c.APIConnectionID=" + lApiConnectionID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfConfigData);
+										+ " AND c.APIConnectionID=" + lApiConnectionID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 									if (rsConn.EOF) oConnectionConfig = null;
 									else DynamicObjectTools.gbInit(oConnectionConfig, rsConn);
 

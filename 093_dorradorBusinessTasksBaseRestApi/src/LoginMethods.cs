@@ -11,7 +11,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 			if (oClientInfo == null)
 			{
 				BasicFunctions.LogSysEvent("Interner Fehler beim Anmelden des Portalusers", "dorrador",
-					Sys.Tools.wfEnumEventLogEntryTypes.wfErrorInfo);
+					Sys.Tools.wfEnumEventLogEntryTypes.Information);
 				return null;
 			}
 			
@@ -23,11 +23,11 @@ namespace dorrador.BusinessTasks.Base.RestApi
 		{
 			string sWhere = $"ApiConnectionID={lApiConnectionID}";
 			string sPwd = DataMethods.gsGetDBValue(oClientInfo, "Password", "tdApiConnections",
-				sWhere,"", Sys.Data.PublicEnums.wfEnumDataSources.wfConfigData);
+				sWhere,"", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (sPwd.bIsNullOrEmpty()) return true;
 
 			string sUser = DataMethods.gsGetDBValue(oClientInfo, "LoginName", "tdApiConnections",
-				sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfConfigData);
+				sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			sPwd = UserPwd.gsGetPWDHash(oClientInfo, sUser, sPwd);
 
@@ -39,7 +39,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 		public static bool gbCreatePwdHashes(ClientInfo oClientInfo)
 		{
 			FastRecordset rs = DataMethods.gfrsGetFastRecordset(oClientInfo, "ApiConnectionID", "tdApiConnections", "Password IS NOT NULL AND Password<>'' ",
-				"", "", Sys.Data.PublicEnums.wfEnumDataSources.wfConfigData);
+				"", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			while (!rs.EOF)
 			{

@@ -36,12 +36,12 @@ namespace dorrador.BusinessTasks.Base.RestApi
 				if (oConnectionConfig != null && oConnectionConfig.get_lProp("APIConnectionID", 0) != 0)
 				{
 					if (DataMethods.glGetDBValue(oClientInfo, "IndividualDatasourcePermissions", "tdAPIConnections",
-						"APIConnectionID=" + oConnectionConfig.get_lProp("APIConnectionID", 0).ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfConfigData) == -1)
+						"APIConnectionID=" + oConnectionConfig.get_lProp("APIConnectionID", 0).ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == -1)
 					{
 
 						if (DataMethods.glGetDBValue(oClientInfo, "Active", "tdAPIConnectionSettingsSQLDataSources",
 							"APIConnectionID=" + oConnectionConfig.get_lProp("APIConnectionID", 0).ToString() + " AND SourceName=" + sSourceName.gs2Sql()
-							, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfConfigData) != -1)
+							, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) != -1)
 						{
 							return null;
 						}
@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 
 
 				Recordset rsSR = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSmartReportSQLDataSource"
-						, "SourceName=" + sSourceName.gs2Sql(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfConfigData);
+						, "SourceName=" + sSourceName.gs2Sql(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (rsSR.EOF) return null;
 
 				string sSQLFields = rsSR["SQLFields"].sValue;
@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 
 				var aFilters = this.goParseODataFilter(oQueryParams.sFilter);
 				Recordset rsSR2 = DataMethods.grsGetDBRecordset(oClientInfo, "ParamName,CtlType,AddClause", "tdSmartReportSQLDataSourceParams"
-					, "SourceName=" + sSourceName.gs2Sql(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfConfigData);
+					, "SourceName=" + sSourceName.gs2Sql(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				while (!rsSR2.EOF)
 				{
 					foreach (var item in aFilters)

@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 			System.Collections.Generic.HashSet<IDataAccess> colClasses = (System.Collections.Generic.HashSet<IDataAccess>)oDyn.get_oProp("EdmEntities", null);
 
 			FastRecordset rsSR = DataMethods.gfrsGetFastRecordset(oClientInfo, "SourceName,SourceDesc,InfoText", "tdSmartReportSQLDataSource"
-				, "UseForApi=-1", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfConfigData);
+				, "UseForApi=-1", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			while (!rsSR.EOF)
 			{

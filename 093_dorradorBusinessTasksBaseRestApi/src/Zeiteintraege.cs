@@ -83,7 +83,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                     {
                         // With no resource for the owner's initials the default -1 is used, which
                         // matches no entry, so the result is empty rather than unfiltered.
-                        int iResID=DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "UserInitials=" + DataTools.gsStr2Sql(oConnectionConfig.sProp("Owner")),-1, PublicEnums.wfEnumDataSources.connOrg );
+                        int iResID=DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "UserInitials=" + DataTools.gsStr2Sql(oConnectionConfig.sProp("Owner")),-1, PublicEnums.wfEnumDataSources.wfDataSourceData );
                         sClause = DataTools.gsClauseAnd(sClause, "ht.ResourceID=" + iResID);
                     }
 

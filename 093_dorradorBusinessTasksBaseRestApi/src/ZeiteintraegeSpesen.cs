@@ -61,7 +61,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                         // The owner rule matches the time-entry endpoint: without the permission,
                         // only add-ons on the owner's resource's entries are returned, and a
                         // missing resource (-1) yields none.
-                        int iResID = DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "UserInitials=" + DataTools.gsStr2Sql(oConnectionConfig.sProp("Owner")), -1, PublicEnums.wfEnumDataSources.connOrg);
+                        int iResID = DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "UserInitials=" + DataTools.gsStr2Sql(oConnectionConfig.sProp("Owner")), -1, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         sClause = DataTools.gsClauseAnd(sClause, "HiringTimeEntryID IN (SELECT EntryID FROM tdHiringTimes WITH (NOLOCK)  WHERE ResourceID= " + iResID+")");
                     }
 

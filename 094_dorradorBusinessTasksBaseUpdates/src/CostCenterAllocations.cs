@@ -32,7 +32,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
         private void mCopyAllocationPos(Sys.Data.ClientInfo oClientInfo, int lNewRecordID, int lSourceID)
         {
             Sys.Data.FastRecordset rsPos;
-            rsPos = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "PosID", "tdCostCenterAllocationPos", "AllocationID="+lSourceID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.Base);    
+            rsPos = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "PosID", "tdCostCenterAllocationPos", "AllocationID="+lSourceID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);    
             // With no source lines, the insert statement is never built and nothing is written.
             if (!rsPos.EOF)
             {                

@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
         private void mCopyAllocationPos(Sys.Data.ClientInfo oClientInfo, int lNewRecordID, int lSourceID)
         {
             Sys.Data.FastRecordset rsPos;
-            rsPos = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "PosID", "tdCostObjectiveAllocationPos", "AllocationID="+lSourceID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.Base); 
+            rsPos = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "PosID", "tdCostObjectiveAllocationPos", "AllocationID="+lSourceID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); 
    
             // A source allocation without lines leaves the new allocation empty.
             if (!rsPos.EOF)

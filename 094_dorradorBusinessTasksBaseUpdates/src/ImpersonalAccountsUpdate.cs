@@ -25,7 +25,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
             sErrorText = this.msCheckAccSubAcc(oUpdate);
             if (Sys.Data.Extensions.bIsNotNullOrEmpty(sErrorText))
             {
-                oClientInfo.oErrors.bAdd(0, Sys.Main.Dictionary.gsTranslate(oClientInfo, sErrorText), "", Sys.Data.PublicEnums.wfEnumErrorTypes.Base, 0);
+                oClientInfo.oErrors.bAdd(0, Sys.Main.Dictionary.gsTranslate(oClientInfo, sErrorText), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
                 return false;
             }
@@ -36,7 +36,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
             sErrorText = this.msCheckSubSubAcc(oClientInfo, oUpdate);
             if (Sys.Data.Extensions.bIsNotNullOrEmpty(sErrorText))
             {
-                oClientInfo.oErrors.bAdd(0, Sys.Main.Dictionary.gsTranslate(oClientInfo, sErrorText), "", Sys.Data.PublicEnums.wfEnumErrorTypes.Base, 0);
+                oClientInfo.oErrors.bAdd(0, Sys.Main.Dictionary.gsTranslate(oClientInfo, sErrorText), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
                 return false;
             }
@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
             sErrorText = this.msCheckSubAccCurr(oClientInfo, oUpdate);
             if (Sys.Data.Extensions.bIsNotNullOrEmpty(sErrorText))
             {
-                oClientInfo.oErrors.bAdd(0, Sys.Main.Dictionary.gsTranslate(oClientInfo, sErrorText), "", Sys.Data.PublicEnums.wfEnumErrorTypes.Base, 0);
+                oClientInfo.oErrors.bAdd(0, Sys.Main.Dictionary.gsTranslate(oClientInfo, sErrorText), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
                 return false;
             }
@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
                 sErrorText = Sys.Tools.BasicFunctions.IIf(Sys.Xml.XmlFunctions.glGetXMLTextValue(oUpdate.sXmlNewValues, "txtAccountType") == 0, "Die Kontoart muss angegeben werden.", "");
                 if (Sys.Data.Extensions.bIsNotNullOrEmpty(sErrorText))
                 {
-                    oClientInfo.oErrors.bAdd(0, Sys.Main.Dictionary.gsTranslate(oClientInfo, sErrorText), "", Sys.Data.PublicEnums.wfEnumErrorTypes.Base, 0);
+                    oClientInfo.oErrors.bAdd(0, Sys.Main.Dictionary.gsTranslate(oClientInfo, sErrorText), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
                     return false;
                 }
@@ -90,7 +90,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
             {
                 sSql = "DivisionNr<>" + lDivisionNr.ToString() + " AND AccountID=" + lRecordID.ToString() + " AND AccountType=1";
 
-                if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "AccountID", "tdBookingJournalPos", sSql, Sys.Data.PublicEnums.wfEnumDataSources.Base))
+                if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "AccountID", "tdBookingJournalPos", sSql, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     sErrorText = Sys.Main.Dictionary.gsTranslate(oClientInfo, "Dieses Konto wurde bereits von einer anderen Betriebsstätte bebucht und kann daher nicht auf Betriebsstätte $1 umgestellt werden.");
                     sErrorText = Sys.Tools.StringFunctions.Replace(sErrorText, "$1", lDivisionNr, true);
@@ -130,7 +130,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
             if (lDivisionNr != 0)
                 sSql += " AND (DivisionNr=0 OR DivisionNr=" + lDivisionNr.ToString() + ")";
 
-            if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "AccountID", "tdImpersonalAccounts", sSql, Sys.Data.PublicEnums.wfEnumDataSources.Base))
+            if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "AccountID", "tdImpersonalAccounts", sSql, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 sErrorText = Sys.Main.Dictionary.gsTranslate(oClientInfo, "Das Konto '$1' existiert bereits, bitte geben Sie eine andere Nummer an oder wählen Síe die Betriebsstätte.");
                 sErrorText = Sys.Tools.StringFunctions.Replace(sErrorText, "$1", sAccountNumber, true);
@@ -173,7 +173,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
             if (lIsSubAccount != 0)
             {
                 sSql = "AccountID=" + lMainAccount.ToString();
-                lMainAccount2 = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "MainAccountID", "tdImpersonalAccounts", sSql, 0, Sys.Data.PublicEnums.wfEnumDataSources.Base);
+                lMainAccount2 = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "MainAccountID", "tdImpersonalAccounts", sSql, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lMainAccount2 != 0)
                 {
                     return "Es ist nicht möglich, Unterkonten von Unterkonten zu definieren.";                  
@@ -195,7 +195,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
             string sCurrMain;
 
             sSql = "AccountID=" + lMainAccount.ToString();
-            sCurrMain = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdImpersonalAccounts", sSql, "", Sys.Data.PublicEnums.wfEnumDataSources.Base);           
+            sCurrMain = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdImpersonalAccounts", sSql, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);           
             if (lIsSubAccount != 0)
             {               
                 // A main account that is not found yields an empty currency, so any sub-account

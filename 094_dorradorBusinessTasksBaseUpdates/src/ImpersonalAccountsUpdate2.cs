@@ -64,7 +64,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
             if (lIsSubAccount != 0)
             {
                 sSql = "AccountID=" + lMainAccount.ToString();
-                lMainAccount2 = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "MainAccountID", "tdImpersonalAccounts", sSql, 0, Sys.Data.PublicEnums.wfEnumDataSources.Base);
+                lMainAccount2 = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "MainAccountID", "tdImpersonalAccounts", sSql, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lMainAccount2 != 0)
                 {
                     return "Es ist nicht möglich, Unterkonten von Unterkonten zu definieren.";
@@ -86,7 +86,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
             string sCurrMain;
 
             sSql = "AccountID=" + lMainAccount.ToString();
-            sCurrMain = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdImpersonalAccounts", sSql, "", Sys.Data.PublicEnums.wfEnumDataSources.Base);
+            sCurrMain = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdImpersonalAccounts", sSql, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lIsSubAccount != 0)
             {
                 if (sCurrUnit != sCurrMain)

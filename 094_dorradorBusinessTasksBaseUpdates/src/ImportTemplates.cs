@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
                 if (!dorrador.Sys.Main.TableDefFunctions.gbBuildUpdateExpression(oClientInfo, oUpdate.sXmlOrigValues, oUpdate.sXmlNewValues, sTableName, ref sExpression, ref sErrorText,true,-1))
                 {
                     sErrorText = BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, tableID, sErrorText);
-                    oClientInfo.oErrors.bAdd(0, sErrorText, "", Sys.Data.PublicEnums.wfEnumErrorTypes.Base, 0);
+                    oClientInfo.oErrors.bAdd(0, sErrorText, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
                 if (Sys.Data.Extensions.bIsNotNullOrEmpty(sExpression))
@@ -50,7 +50,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
                 if (!dorrador.Sys.Main.TableDefFunctions.gbBuildInsertExpression(oClientInfo, oUpdate.sXmlNewValues, sTableName, ref sInto, ref sValues, ref sErrorText,true,-1))
                 {
                     sErrorText = BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, tableID, sErrorText);
-                    oClientInfo.oErrors.bAdd(0, sErrorText, "", Sys.Data.PublicEnums.wfEnumErrorTypes.Base, 0);
+                    oClientInfo.oErrors.bAdd(0, sErrorText, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
                 if (Sys.Data.Extensions.bIsNotNullOrEmpty(sInto))
@@ -112,7 +112,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
 
             try
             {
-                if(!Sys.Data.DataMethods.gbDBExists(oClientInfo, "1", "tdBookingImportTaxCodes", "BookingTemplateID=" + lNewTemplateID.ToString(), Sys.Data.PublicEnums.wfEnumDataSources.Base))
+                if(!Sys.Data.DataMethods.gbDBExists(oClientInfo, "1", "tdBookingImportTaxCodes", "BookingTemplateID=" + lNewTemplateID.ToString(), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                 Sys.Data.DataMethods2.glDBExecute(oClientInfo, fastString.sString);
             }
             catch (Exception ex)
@@ -147,7 +147,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
             fastString.bAppend("{0}");
             fastString.bAppend(" FROM tdImportTemplateFields f WHERE f.TemplatePosID=");
 
-            Sys.Data.FastRecordset fastRS = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, sPrimaryKey, sTableName, sCondition, "", "", Sys.Data.PublicEnums.wfEnumDataSources.Base);
+            Sys.Data.FastRecordset fastRS = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, sPrimaryKey, sTableName, sCondition, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!fastRS.EOF)
             {
                 int rsID = Sys.Data.RecordID.glGetNextRecordID(oClientInfo, sTableName);

@@ -28,7 +28,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
                 if (!dorrador.Sys.Main.TableDefFunctions.gbBuildUpdateExpression(oClientInfo, oUpdate.sXmlOrigValues, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/Base/Accounting/Liquidity/TableLiquiditySchema.xml", ref sExpression, ref sErrorText,true,-1))
                 {
                     sErrorText = BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdLiquiditySchema", sErrorText);
-                    oClientInfo.oErrors.bAdd(0, sErrorText, "", Sys.Data.PublicEnums.wfEnumErrorTypes.Base, 0);
+                    oClientInfo.oErrors.bAdd(0, sErrorText, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
                 if (Sys.Data.Extensions.bIsNotNullOrEmpty(sExpression))
@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
                 if (!dorrador.Sys.Main.TableDefFunctions.gbBuildInsertExpression(oClientInfo, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/Base/Accounting/Liquidity/TableLiquiditySchema.xml", ref sInto, ref sValues,ref sErrorText,true,-1))
                 {
                     sErrorText = BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdLiquiditySchema", sErrorText);
-                    oClientInfo.oErrors.bAdd(0, sErrorText, "", Sys.Data.PublicEnums.wfEnumErrorTypes.Base, 0);
+                    oClientInfo.oErrors.bAdd(0, sErrorText, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
                 if (Sys.Data.Extensions.bIsNotNullOrEmpty(sInto))

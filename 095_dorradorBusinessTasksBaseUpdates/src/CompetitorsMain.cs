@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 			// still empty at this point.
 			if (!Entities.gbCheckUnique(oClientInfo, "Competitors", sRecordID, oUpdate.sXmlNewValues, ref sErrMsg))
 			    {
-				oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+				oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 				return false;
 				}
 
@@ -43,7 +43,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 					{
 					sErrMsg = wfIBaseUpdate.BaseUpdateData.gsGetUpdateErrorMessage
 						(oClientInfo, "tdCompetitors", sErrMsg);
-					oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+					oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 					return false;
 					}
 
@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 				{
 				sErrMsg = dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateData.gsGetUpdateErrorMessage
 					(oClientInfo, "tdCompetitors", sErrMsg);
-				oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+				oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 				return false;
 				}
 
@@ -85,7 +85,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 				{
 				sErrMsg = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, 
 					"Interner Fehler beim Speichern, AdressenID fehlt !");
-				oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+				oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 				return false;
 				}
 

@@ -42,31 +42,31 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 				case "BaseCustomers":
 					lIDValue = DataMethods.glGetDBValue(oClientInfo, "AddressID", 
 						"tdCustomers", "CustomerID=" + lIDValue, 
-						0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.clsDTDatabase);
+						0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					break;
 
 				case "BaseProspects":
 					lIDValue = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdProspects", 
 						"ProspectID=" + lIDValue, 
-						0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.clsDTDatabase);
+						0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					break;
 
 				case "BaseSuppliers":
 					lIDValue = DataMethods.glGetDBValue(oClientInfo, "AddressID", 
 						"tdSuppliers", "SupplierID=" + lIDValue, 
-						0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.clsDTDatabase);
+						0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					break;
 
 				case "BaseRepresentatives":
 					lIDValue = DataMethods.glGetDBValue(oClientInfo, "AddressID", 
 						"tdRepresentatives", "RepresentativeID=" + lIDValue, 
-						0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.clsDTDatabase);
+						0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					break;
 
 				default:
 					sErrMsg = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, 
 						"Fehler in UpdateAddressContacts: BaseEditName unbekannt!");
-					oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+					oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 					return false;
 				}
 
@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 				{
 				sErrMsg = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, 
 					"Interner Fehler beim Speichern! - Keine AddressID angegeben!");
-				oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+				oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 				return false;
 				}
 
@@ -83,7 +83,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 			lPageIndex = DataMethods.glGetDBValue(oClientInfo, "PageIndex", "tsBaseEditPages"
 				, "BaseEditName=" + oUpdate.sEditName.gs2Sql() + 
 				" AND PageASP='Addresses/AddressesContacts.asp'",	
-				0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.clsDTCache);
+				0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			string sOrigValues = XmlFunctions.gsXmlConvertFromDialog(oUpdate.sXmlOrigValues);
 			string sNewValues = XmlFunctions.gsXmlConvertFromDialog(oUpdate.sXmlNewValues);
             // Load XML documents
@@ -91,14 +91,14 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 			if (!oNewDoc.loadXML(sNewValues))
 			{
 				sErrMsg = oNewDoc.parseError.reason;
-				oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+				oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 				return false;
 			}
             oOldDoc = new XmlDocument();
 			if (!oOldDoc.loadXML(sOrigValues))
 			    {
 				sErrMsg = oOldDoc.parseError.reason;
-				oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+				oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 				return false;
 			    }
 			oNewNodeList = oNewDoc.documentElement;
@@ -142,7 +142,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 							ref sFields, ref sValues, ref sErrMsg, false, lCount))
 							{ 
 							oClientInfo.oErrors.bAdd(0, sErrMsg, "", 
-								dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+								dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 							return false; 
 							}
 						if (Extensions.bIsNotNullOrEmpty(sFields))
@@ -171,7 +171,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 							dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, 
 							"Bitte geben Sie einen Matchcode für den Ansprechpartner $1 an!"),"$1",
 							DataTypeFunctions.gsCStr((lCount+1)),true), "",
-							dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+							dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 						return false;
 						}
 					if (Extensions.bIsNotNullOrEmpty(sDeleteFlag))
@@ -193,7 +193,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 							ref sFields, ref sErrMsg, false, lCount))
 							{
 							oClientInfo.oErrors.bAdd(0, sErrMsg, "", 
-								dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+								dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 							return false; 
 							}
 						if (Extensions.bIsNotNullOrEmpty(sFields))

@@ -36,7 +36,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 				{
 				if (!Entities.gbCheckUnique(oClientInfo, "Customers", sRecordID, oUpdate.sXmlNewValues, ref sErrMsg))
 					{
-					oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+					oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 					return false;
 					}
 				if (!Common.bValidateVATNumber(oClientInfo, oUpdate)) return false;
@@ -44,7 +44,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 				// validate update values
 				if (!mbCheckUpdateValues(oClientInfo, oUpdate, ref sErrMsg))
 					{
-					oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+					oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 					return false;
 					}
 
@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 					{
 					sErrMsg = dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateData
 						.gsGetUpdateErrorMessage(oClientInfo, "tdCustomers", sErrMsg);
-					oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+					oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 					return false;
 					}
 
@@ -106,7 +106,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 					{
 						oClientInfo.oErrors.bAdd(0, 
 						   Dictionary.gsTranslate(oClientInfo, "Die Kundennummer konnte nicht formatiert werden !"), "",
-							 dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+							 dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 						return false;
 					}
 					// The XML is rewritten only when formatting changed the number. If rewriting
@@ -138,7 +138,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 						    sErrMsg = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, 
 							    "Interner Fehler beim Setzen der automatisch ermittelten Kundennummer.");
 						    oClientInfo.oErrors.bAdd(0, sErrMsg, "", 
-							    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+							    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 						    };
 				        }
 				    }
@@ -150,7 +150,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 					sErrMsg = dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateData
 						.gsGetUpdateErrorMessage(oClientInfo, "tdCustomers", sErrMsg);
 					oClientInfo
-						.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+						.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 					return false;
 					}
 
@@ -159,7 +159,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 					{
 					sErrMsg = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, 
 						"Interner Fehler beim Speichern, AdressenID fehlt !");
-					oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+					oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 					return false;
 					}
 
@@ -186,7 +186,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 					if (!Entities.gbCheckUnique(oClientInfo, "Customers", sRecordID, 
 						oUpdate.sXmlNewValues, ref sErrMsg))
 						{
-						oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+						oClientInfo.oErrors.bAdd(0, sErrMsg, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 						return false;
 						}
 					sExpr = "INSERT INTO tdCustomers(CustomerID,AddressID,"
@@ -199,7 +199,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 						oUpdate.sXmlNewValues, ref sErrMsg))
 						{ //check for duplicates after the insert
 						oClientInfo.oErrors.bAdd(0, sErrMsg, "", 
-							dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+							dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 						return false;
 						}
 					}

@@ -29,7 +29,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
             // Prüfen ob der Datensatz schon vorhanden ist
             if (!Entities.gbCheckUnique(oClientInfo, "Employees", sRecordID, oUpdate.sXmlNewValues, ref sMsg))
             {
-                oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.Err);
+                oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
 
@@ -40,14 +40,14 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
                                      oUpdate.sAppPath + "/ie50/base/addresses/tableEmployees.xml", ref sSetClause, ref sMsg, true))
                 {
                     sMsg = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdEmployees", sMsg);
-                    oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.Err);
+                    oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
                 // Prüfung, ob in den geänderten Daten ein Benutzername ist, der schon vergeben ist.
                 if (!mbCheckUserAccount(oClientInfo, oUpdate, ref sMsg))
                 {
-                    oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.Err);
+                    oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -87,7 +87,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
                             ref sMsg, true))
                 {
                     sMsg = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdEmployees", sMsg);
-                    oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.Err);
+                    oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -98,7 +98,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
                 {
                     // Beim INSERT muss die ID der Adresse mit übergeben werden.
                     sMsg = Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Speichern, AdressenID fehlt !");
-                    oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.Err);
+                    oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 

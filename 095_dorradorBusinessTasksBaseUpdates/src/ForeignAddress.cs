@@ -41,43 +41,43 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
                     case "BaseCustomers":
                         lRecordID = DataMethods.glGetDBValue(oClientInfo,
                             "AddressID", "tdCustomers", "CustomerID=" + lRecordID,
-                            0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                            0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
                     case "BaseProspects":
                         lRecordID = DataMethods.glGetDBValue(oClientInfo,
                             "AddressID", "tdProspects", "ProspectID=" + lRecordID,
-                            0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                            0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
                     case "BaseSuppliers":
                         lRecordID = DataMethods.glGetDBValue(oClientInfo,
                             "AddressID", "tdSuppliers", "SupplierID=" + lRecordID,
-                            0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                            0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
                     case "BaseRepresentatives":
                         lRecordID = DataMethods.glGetDBValue(oClientInfo,
                             "AddressID", "tdRepresentatives", "RepresentativeID=" + lRecordID,
-                            0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                            0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
                     case "BaseEmployees":
                     case "BaseHRMEmployees":
                         lRecordID = DataMethods.glGetDBValue(oClientInfo,
                             "AddressID", "tdEmployees", "EmployeeID=" + lRecordID,
-                            0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                            0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
                     case "BaseCompetitors":
                         lRecordID = DataMethods.glGetDBValue(oClientInfo,
                             "AddressID", "tdCompetitors", "CompetitorID=" + lRecordID,
-                            0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                            0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
                     case "BasePartners":
                         lRecordID = DataMethods.glGetDBValue(oClientInfo,
                             "AddressID", "tdPartners", "PartnerID=" + lRecordID,
-                            0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                            0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         break;
                     default:
                         sResult = Dictionary.gsTranslate(oClientInfo,
                                 "Fehler in UpdateForeignAddress: BaseEditName unbekannt!");
-                        oClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.wfErrTypeUser, 0);
+                        oClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         return false;
                 }
 
@@ -91,7 +91,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
                 "GeneralTemplate", "tsBaseEditUpdates",
                 "BaseEditName=" + DataTools.gsStr2Sql(oUpdate.sEditName) +
                 " AND BusinessComponent='wfBaseUpdateAddresses' AND BusinessTask='ForeignAddress'",
-                "", PublicEnums.wfEnumDataSources.wfDSSourceSystem);
+                "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // A configured template path is taken as relative to "/ie50/". Without one, the
             // generic address table definition is used.
@@ -109,7 +109,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
                 if (!BasicFunctions.gbCheckEmailAdress(mailadress))
                 {
                     const string success_mail = "Bitte geben Sie eine gültige E-Mail-Adresse ein!";
-                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, success_mail), "", PublicEnums.wfEnumErrorTypes.wfErrTypeUser, 0);
+                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, success_mail), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
             }
@@ -134,7 +134,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
             // Wenn es nicht geklappt hat
             if (sAddressNumber.bIsNullOrEmpty())
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Adressnummer konnte nicht formatiert werden !"), "", PublicEnums.wfEnumErrorTypes.wfErrTypeUser, 0);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Adressnummer konnte nicht formatiert werden !"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
@@ -160,15 +160,15 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
                 // Wird die AdressNumber konkurrierend vergeben kann es passieren, dass der Record
                 // bei DBExists nicht gefunden wird, aber trozdem der SQL-Server den Insert mit
                 // Primarykey-Violation (der AdressNumber) ablehnt.
-                if (DataMethods.gbDBExists(oClientInfo, "AddressNumber", "tdAddresses", sCheck, PublicEnums.wfEnumDataSources.wfDSSourceDB))
+                if (DataMethods.gbDBExists(oClientInfo, "AddressNumber", "tdAddresses", sCheck, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     // When the user typed no number, or only "*", the clash comes from generated
                     // numbering. The user is then asked to retry or enter a number, not to pick a
                     // different one.
                     if (sAddressNumberOrg.bIsNullOrEmpty() || sAddressNumberOrg == "*")
-                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Beim Speichern trat ein Konflikt beim Ermitteln der Adressnummer auf. Bitte versuchen Sie es erneut oder geben Sie eine Adressnummer an."), "", PublicEnums.wfEnumErrorTypes.wfErrTypeUser, 0);
+                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Beim Speichern trat ein Konflikt beim Ermitteln der Adressnummer auf. Bitte versuchen Sie es erneut oder geben Sie eine Adressnummer an."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     else
-                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Addressnummer ist bereits vergeben, bitte wählen Sie eine andere."), "", PublicEnums.wfEnumErrorTypes.wfErrTypeUser, 0);
+                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Addressnummer ist bereits vergeben, bitte wählen Sie eine andere."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
                     return false;
                 }
@@ -181,7 +181,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
                                                         ref sResult, true, -1))
                 {
                     sResult = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdAddresses", sResult);
-                    oClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.wfErrTypeUser, 0);
+                    oClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -225,7 +225,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
                                                         ref sValue, ref sValue2, ref sResult, true, -1))
                 {
                     sResult = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdAddresses", sResult);
-                    oClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.wfErrTypeUser, 0);
+                    oClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -268,12 +268,12 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
                     // Wird die AdressNumber konkurrierend vergeben kann es passieren, dass der Record
                     // bei DBExists nicht gefunden wird, aber trozdem der SQL-Server den Insert mit
                     // Primarykey-Violation (der AdressNumber) ablehnt.
-                    if (DataMethods.gbDBExists(oClientInfo, "AddressNumber", "tdAddresses", sCheck, PublicEnums.wfEnumDataSources.wfDSSourceDB))
+                    if (DataMethods.gbDBExists(oClientInfo, "AddressNumber", "tdAddresses", sCheck, PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         if (sAddressNumberOrg.bIsNullOrEmpty() || sAddressNumberOrg == "*")
-                            oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Beim Speichern trat ein Konflikt beim Ermitteln der Adressnummer auf. Bitte versuchen Sie es erneut oder geben Sie eine Adressnummer an."), "", PublicEnums.wfEnumErrorTypes.wfErrTypeUser, 0);
+                            oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Beim Speichern trat ein Konflikt beim Ermitteln der Adressnummer auf. Bitte versuchen Sie es erneut oder geben Sie eine Adressnummer an."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         else
-                            oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Addressnummer ist bereits vergeben, bitte wählen Sie eine andere."), "", PublicEnums.wfEnumErrorTypes.wfErrTypeUser, 0);
+                            oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Addressnummer ist bereits vergeben, bitte wählen Sie eine andere."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
                         return false;
                     }
@@ -308,7 +308,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
             if (!mbMyUpdate(oClientInfo, oUpdate, lRecordID, bNew))
             {
                 sResult = Dictionary.gsTranslate(oClientInfo, "Fehler beim Update 'meiner Felder'");
-                oClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.wfErrTypeUser, 0);
+                oClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
@@ -368,7 +368,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
                      " AND UserInitials=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser);
 
             // Check whether record exists...
-            if (!DataMethods.gbDBExists(oClientInfo, "*", "tdAddressUserSettings", sWhere, PublicEnums.wfEnumDataSources.wfDSSourceDB))
+            if (!DataMethods.gbDBExists(oClientInfo, "*", "tdAddressUserSettings", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 sSql = "INSERT tdAddressUserSettings(AddressID,UserInitials,IsMyFavorit) VALUES($1$,$2$,$3$)";
                 sSql = StringFunctions.Replace(sSql, "$1$", lAddressID);
@@ -412,10 +412,10 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
                     sValue2 = oUpdate.sXmlNewValues;
 
                     string sEntityName = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tsBaseEdit",
-                          "BaseEditName=" + DataTools.gsStr2Sql(oUpdate.sEditName), "", PublicEnums.wfEnumDataSources.wfDSSourceSystem);
+                          "BaseEditName=" + DataTools.gsStr2Sql(oUpdate.sEditName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     string sInActiveField = DataMethods.gsGetDBValue(oClientInfo, "DBInActiveField", "tsEntities",
-                          "EntityName=" + DataTools.gsStr2Sql(sEntityName), "", PublicEnums.wfEnumDataSources.wfDSSourceSystem);
+                          "EntityName=" + DataTools.gsStr2Sql(sEntityName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     // The original value defaults to "0" when the node is missing, so an absent
                     // original checkbox counts as active.
@@ -449,10 +449,10 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 
             // Wurde es geändert?
             sEName = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tsBaseEdit",
-              "BaseEditName=" + DataTools.gsStr2Sql(oUpdate.sEditName), "", PublicEnums.wfEnumDataSources.wfDSSourceSystem);
+              "BaseEditName=" + DataTools.gsStr2Sql(oUpdate.sEditName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sInActiveField = DataMethods.gsGetDBValue(oClientInfo, "DBInActiveField", "tsEntities",
-              "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDSSourceSystem);
+              "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sValue = XmlFunctions.gsGetXMLText(oUpdate.sXmlOrigValues, "chk" + sInActiveField, "0");
             sValue2 = XmlFunctions.gsGetXMLText(oUpdate.sXmlNewValues, "chk" + sInActiveField, "0");
@@ -476,10 +476,10 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 
             // Wurde es geändert?
             sEName = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tsBaseEdit",
-              "BaseEditName=" + DataTools.gsStr2Sql(oUpdate.sEditName), "", PublicEnums.wfEnumDataSources.wfDSSourceSystem);
+              "BaseEditName=" + DataTools.gsStr2Sql(oUpdate.sEditName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sInActiveField = DataMethods.gsGetDBValue(oClientInfo, "DBInActiveField", "tsEntities",
-              "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDSSourceSystem);
+              "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sValue = XmlFunctions.gsGetXMLText(oUpdate.sXmlOrigValues, "chk" + sInActiveField, "0");
             sValue2 = XmlFunctions.gsGetXMLText(oUpdate.sXmlNewValues, "chk" + sInActiveField, "0");
@@ -507,38 +507,38 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
                 case "BaseCustomers":
                     lAddressID = DataMethods.glGetDBValue(oClientInfo,
                         "AddressID", "tdCustomers", "CustomerID=" + lAddressID,
-                        0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                        0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     break;
                 case "BaseProspects":
                     lAddressID = DataMethods.glGetDBValue(oClientInfo,
                         "AddressID", "tdProspects", "ProspectID=" + lAddressID,
-                        0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                        0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     break;
                 case "BaseSuppliers":
                     lAddressID = DataMethods.glGetDBValue(oClientInfo,
                         "AddressID", "tdSuppliers", "SupplierID=" + lAddressID,
-                        0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                        0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     break;
                 case "BaseRepresentatives":
                     lAddressID = DataMethods.glGetDBValue(oClientInfo,
                         "AddressID", "tdRepresentatives", "RepresentativeID=" + lAddressID,
-                        0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                        0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     break;
                 case "BaseEmployees":
                 case "BaseHRMEmployees":
                     lAddressID = DataMethods.glGetDBValue(oClientInfo,
                         "AddressID", "tdEmployees", "EmployeeID=" + lAddressID,
-                        0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                        0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     break;
                 case "BaseCompetitors":
                     lAddressID = DataMethods.glGetDBValue(oClientInfo,
                         "AddressID", "tdCompetitors", "CompetitorID=" + lAddressID,
-                        0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                        0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     break;
                 case "BasePartners":
                     lAddressID = DataMethods.glGetDBValue(oClientInfo,
                         "AddressID", "tdPartners", "PartnerID=" + lAddressID,
-                        0, PublicEnums.wfEnumDataSources.wfDSSourceDB);
+                        0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     break;
                 default:
                     lAddressID = 0;
@@ -549,38 +549,38 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
             // rows where it equals 0 are counted as active.
             sEName = "Customers";
             sInActiveField = DataMethods.gsGetDBValue(oClientInfo, "DBInActiveField", "tsEntities",
-                "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDSSourceSystem);
+                "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             sFrom = "tdCustomers";
             sWhere = "AddressID=" + lAddressID + " AND " + sInActiveField + "=0";
-            lCount += DataMethods.glGetDBCount(oClientInfo, sFrom, sWhere, "*", PublicEnums.wfEnumDataSources.wfDSSourceDB);
+            lCount += DataMethods.glGetDBCount(oClientInfo, sFrom, sWhere, "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sEName = "Employees";
             sInActiveField = DataMethods.gsGetDBValue(oClientInfo, "DBInActiveField", "tsEntities",
-                "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDSSourceSystem);
+                "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             sFrom = "tdEmployees";
             sWhere = "AddressID=" + lAddressID + " AND " + sInActiveField + "=0";
-            lCount += DataMethods.glGetDBCount(oClientInfo, sFrom, sWhere, "*", PublicEnums.wfEnumDataSources.wfDSSourceDB);
+            lCount += DataMethods.glGetDBCount(oClientInfo, sFrom, sWhere, "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sEName = "Partners";
             sInActiveField = DataMethods.gsGetDBValue(oClientInfo, "DBInActiveField", "tsEntities",
-                "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDSSourceSystem);
+                "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             sFrom = "tdPartners";
             sWhere = "AddressID=" + lAddressID + " AND " + sInActiveField + "=0";
-            lCount += DataMethods.glGetDBCount(oClientInfo, sFrom, sWhere, "*", PublicEnums.wfEnumDataSources.wfDSSourceDB);
+            lCount += DataMethods.glGetDBCount(oClientInfo, sFrom, sWhere, "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sEName = "Suppliers";
             sInActiveField = DataMethods.gsGetDBValue(oClientInfo, "DBInActiveField", "tsEntities",
-                "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDSSourceSystem);
+                "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             sFrom = "tdSuppliers";
             sWhere = "AddressID=" + lAddressID + " AND " + sInActiveField + "=0";
-            lCount += DataMethods.glGetDBCount(oClientInfo, sFrom, sWhere, "*", PublicEnums.wfEnumDataSources.wfDSSourceDB);
+            lCount += DataMethods.glGetDBCount(oClientInfo, sFrom, sWhere, "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sEName = "Prospects";
             sInActiveField = DataMethods.gsGetDBValue(oClientInfo, "DBInActiveField", "tsEntities",
-                "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDSSourceSystem);
+                "EntityName=" + DataTools.gsStr2Sql(sEName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             sFrom = "tdProspects";
             sWhere = "AddressID=" + lAddressID + " AND " + sInActiveField + "=0";
-            lCount += DataMethods.glGetDBCount(oClientInfo, sFrom, sWhere, "*", PublicEnums.wfEnumDataSources.wfDSSourceDB);
+            lCount += DataMethods.glGetDBCount(oClientInfo, sFrom, sWhere, "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return lCount;
         }

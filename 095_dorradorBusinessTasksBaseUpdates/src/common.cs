@@ -32,7 +32,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 					{
 					sErrMsg = Sys.Main.Dictionary.gsTranslate(oClientInfo, 
 						"Wählen Sie bitte das EU-Land aus.");
-					oClientInfo.oErrors.bAdd(0, sErrMsg, "", Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+					oClientInfo.oErrors.bAdd(0, sErrMsg, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 					return false;
 					}
 				string sFCtFCV = "[CheckFormatVAT]";
@@ -43,7 +43,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 					sTabTaxEUCt, 
 					sWhrTaxEUCt, 
 					true, 
-					Sys.Data.PublicEnums.wfEnumDataSources.clsDTDatabase);
+					Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				// The flag read from tdTaxEUCountries defaults to true when no row exists, so
 				// unknown countries are still checked.
 				if (!bNoCheckVatNo) return true; // No check wanted for that country: okay
@@ -62,7 +62,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 				sErrMsg = Sys.Main.Dictionary.gsTranslate(oClientInfo, 
 				  "Bitte überprüfen Sie die {0} Nummer, sie entspricht nicht der geforderten Formatierung.");
 				oClientInfo.oErrors.bAdd(0, string.Format(sErrMsg, "EU USt.ID"), "", 
-					Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+					Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 				return false;// Invalid VAT no
 			    }
 			catch (Exception)
@@ -70,7 +70,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses
 				sErrMsg = Sys.Main.Dictionary.gsTranslate(oClientInfo, 
 					"Interner Fehler bei der {0} Nummer Prüfung");
 				oClientInfo.oErrors.bAdd(0, string.Format(sErrMsg, "EU USt.ID"), "", 
-					Sys.Data.PublicEnums.wfEnumErrorTypes.clsTypeWarning, 0);
+					Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
 			    return false;
 				}
 			}

@@ -38,7 +38,7 @@ namespace  dorrador.BusinessTasks.Base.Updates.Addresses {
 			// The uniqueness check runs before the branch, so it covers both update (sRecordID
 			// set) and insert (sRecordID empty).
 			if(!Entities.gbCheckUnique(oClientInfo, "Partners", oUpdate.sRecordID, oUpdate.sXmlNewValues, ref sErrorMessage)) {
-				oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+				oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 				return false;
 			}
 
@@ -48,7 +48,7 @@ namespace  dorrador.BusinessTasks.Base.Updates.Addresses {
 				//Update
 				if(!TableDefFunctions.gbBuildUpdateExpression(oClientInfo, oUpdate.sXmlOrigValues, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/crm/partner/partner/tablePartners.xml", ref sUpdateExpr, ref sErrorMessage, true)) {
 					sErrorMessage = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdPartners", sErrorMessage);
-					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -70,7 +70,7 @@ namespace  dorrador.BusinessTasks.Base.Updates.Addresses {
 				//New
 				if(!TableDefFunctions.gbBuildInsertExpression(oClientInfo, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/crm/partner/partner/tablePartners.xml", ref sFieldExpr, ref sValueExpr, ref sErrorMessage, true)) {
 					sErrorMessage = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdPartners", sErrorMessage);
-					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -80,7 +80,7 @@ namespace  dorrador.BusinessTasks.Base.Updates.Addresses {
 
 				if (lPartnerID == 0) {
 					sErrorMessage = Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Speichern, AdressenID fehlt !");
-					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 

@@ -35,13 +35,13 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses {
 			// A prospect number is mandatory; an empty or absent txtProspectNumber stops the save
 			// before the uniqueness check or any write.
 			if(sProspectNumber.bIsNullOrEmpty()) {
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie eine Interessentennummer an!"), "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie eine Interessentennummer an!"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 				return false;
 			}
 
 			// Schlüssel prüfen
 			if(!Entities.gbCheckUnique(oClientInfo, "Prospects", oUpdate.sRecordID, oUpdate.sXmlNewValues, ref sErrorMessage)) {
-				oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+				oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 				return false;
 			}
 
@@ -50,7 +50,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses {
 				//Update
 				if(!TableDefFunctions.gbBuildUpdateExpression(oClientInfo, oUpdate.sXmlOrigValues, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/base/addresses/tableprospects.xml", ref sUpdateExpr, ref sErrorMessage, true)) {
 					sErrorMessage = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdProspects", sErrorMessage);
-					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -73,7 +73,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses {
 				if(!TableDefFunctions.gbBuildInsertExpression(oClientInfo, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/base/addresses/tableprospects.xml", ref sFieldExpr, ref sValueExpr, ref sErrorMessage, true)) {
 					//Allgemeine Message ggf. ergaenzen
 					sErrorMessage = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdProspects", sErrorMessage);
-					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -84,7 +84,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses {
 
 				if (lProspectID == 0) {
 					sErrorMessage = Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Speichern, AdressenID fehlt !");
-					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 

@@ -38,7 +38,7 @@ namespace  dorrador.BusinessTasks.Base.Updates.Addresses {
 			// Uniqueness is checked against the current sRecordID, which is empty for a new
 			// representative.
 			if(!Entities.gbCheckUnique(oClientInfo, "Representatives", oUpdate.sRecordID, oUpdate.sXmlNewValues, ref sErrorMessage)) {
-				oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+				oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 				return false;
 			}
 
@@ -46,7 +46,7 @@ namespace  dorrador.BusinessTasks.Base.Updates.Addresses {
 				//Update
 				if(!TableDefFunctions.gbBuildUpdateExpression(oClientInfo, oUpdate.sXmlOrigValues, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/base/addresses/tablerepresentatives.xml", ref sUpdateExpr, ref sErrorMessage, true)) {
 					sErrorMessage = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdRepresentatives", sErrorMessage);
-					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -67,7 +67,7 @@ namespace  dorrador.BusinessTasks.Base.Updates.Addresses {
 				//New
 				if(!TableDefFunctions.gbBuildInsertExpression(oClientInfo, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/base/addresses/tablerepresentatives.xml", ref sFieldExpr, ref sValueExpr, ref sErrorMessage, true)) {
 					sErrorMessage = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdRepresentatives", sErrorMessage);
-					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -93,7 +93,7 @@ namespace  dorrador.BusinessTasks.Base.Updates.Addresses {
 				int lPartnerID = DataTypeFunctions.glCInt(sNewParentID);
 				if (lPartnerID == 0) {
 					sErrorMessage = Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Speichern, AdressenID fehlt !");
-					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 				if(sFieldExpr.bIsNotNullOrEmpty()) {

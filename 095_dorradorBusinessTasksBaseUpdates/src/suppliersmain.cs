@@ -33,7 +33,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses {
 			if (oUpdate.sRecordID.bIsNotNullOrEmpty()) {
 				//Prüfen, ob Eintrag schon vorhanden
 				if (! Entities.gbCheckUnique(oClientInfo, "Suppliers", oUpdate.sRecordID, oUpdate.sXmlNewValues, ref sErrorMessage)) {
-					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -43,7 +43,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses {
 
 				if (!TableDefFunctions.gbBuildUpdateExpression(oClientInfo, oUpdate.sXmlOrigValues, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/base/addresses/tablesuppliers.xml", ref sUpdateExpr, ref sErrorMessage, true)) {
 					sErrorMessage = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdSuppliers", sErrorMessage);
-					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -77,7 +77,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses {
 
 				if (!TableDefFunctions.gbBuildInsertExpression(oClientInfo, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/base/addresses/tablesuppliers.xml", ref sFieldExpr, ref sValueExpr, ref sErrorMessage, true)) {
 					sErrorMessage = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdSuppliers", sErrorMessage);
-					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -88,7 +88,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses {
 				// expression has been built.
 				if (lSupplierID == 0) {
 					sErrorMessage = Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Speichern, AdressenID fehlt !");
-					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Addresses {
 					
 					// Prüfen, ob Eintrag schon vorhanden
 					if (!Entities.gbCheckUnique(oClientInfo, "Suppliers", sNewRecordID, oUpdate.sXmlNewValues, ref sErrorMessage)) {
-						oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfEnumErrorTypeError, 0);
+						oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 						return false;
 					}
 					

@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Assets
 		{
 			// The linear variant must exist with the same booking interval as this variant, so
 			// that a later switch keeps the interval that the asset validation requires.
-			if (!dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "1", "tdAssetAccrualVariants", "AccrualType=" + AssetUpdateConstants.lAccrualTypeLinear + " AND " + "AssetAccrualVariantName=" + dorrador.Sys.Data.Extensions.gs2Sql(sVariantName) + " AND " +  "BookingInterval=" + lBookingInterval, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClientDatabase))
+			if (!dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "1", "tdAssetAccrualVariants", "AccrualType=" + AssetUpdateConstants.lAccrualTypeLinear + " AND " + "AssetAccrualVariantName=" + dorrador.Sys.Data.Extensions.gs2Sql(sVariantName) + " AND " +  "BookingInterval=" + lBookingInterval, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
 			{
 				oClientInfo.oErrors.bAdd(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Validierungsfehler beim Speichern der Abschreibungsvariante." + dorrador.Sys.Tools.StringFunctions.vbCrLf() + "Der Wechsel der Abschreibungsvariante nur auf Abschreibungstyp 'Linear' zulässig."));
 				return false;
@@ -191,13 +191,13 @@ sOrigVariantName	= gsGetXMLText(oUpdate.sXmlOrigValues, "txtAssetAccrualVariantN
 sVariantName		= gsGetXMLText(oUpdate.sXmlNewValues, "txtAssetAccrualVariantName", "");
 // Both the new and the old variant are looked up by name; a blank or unknown original name fails
 // the save with a read error.
-rsAccrualVariant	= dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAssetAccrualVariants", "AssetAccrualVariantName=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sVariantName), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClientDatabase);
+rsAccrualVariant	= dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAssetAccrualVariants", "AssetAccrualVariantName=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sVariantName), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 if (rsAccrualVariant.EOF){
 	oClientInfo.oErrors.bAdd(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Lesen der Abschreibungsvariante."));
 	return false;
 }
 
-rsOrigAccrualVariant = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAssetAccrualVariants", "AssetAccrualVariantName=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sOrigVariantName), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClientDatabase);
+rsOrigAccrualVariant = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAssetAccrualVariants", "AssetAccrualVariantName=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sOrigVariantName), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 if (rsOrigAccrualVariant.EOF)
 {
 	oClientInfo.oErrors.bAdd(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Lesen der Abschreibungsvariante."));
@@ -205,7 +205,7 @@ if (rsOrigAccrualVariant.EOF)
 }
 
 
-rsAsset = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAssets", "AssetID=" + lRecordID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClientDatabase);
+rsAsset = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAssets", "AssetID=" + lRecordID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 if (rsAsset.EOF)
 {
 	oClientInfo.oErrors.bAdd(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Lesen der Anlage."));
@@ -271,7 +271,7 @@ if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(gsGetXMLText(oUpdate.sXmlOrigVal
 		// The inactive flag may only be set when the current value is zero and no accrual was
 		// posted in the booking year, so an asset fully written off this year stays active until
 		// the year ends.
-		if (rsAsset["CurrentValue"].cValue != 0 || dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "1", "tdAssetBookings", sDBWhere, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClientDatabase))
+		if (rsAsset["CurrentValue"].cValue != 0 || dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "1", "tdAssetBookings", sDBWhere, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
 		{
 			oClientInfo.oErrors.bAdd(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Das Anlagegut ist noch nicht bzw. erst in diesem Jahr voll abgeschrieben worden." + dorrador.Sys.Tools.StringFunctions.vbCrLf() + "Das Inaktiv-Kennzeichen kann daher nicht gesetzt werden."));
 			return false;
@@ -339,7 +339,7 @@ if (rsAccrualVariant["AccrualType"].lValue != rsOrigAccrualVariant["AccrualType"
 			sWhere = dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, "BookingType=" + AssetUpdateConstants.lBookingTypeAccrual);
 			sWhere = dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, "BookingDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql(dtChangeDateFrom));
 			
-			if (dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "AssetBookingID", "tdAssetBookings", sWhere, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClientDatabase))
+			if (dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "AssetBookingID", "tdAssetBookings", sWhere, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
 			{
 				oClientInfo.oErrors.bAdd(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, sMessage + dorrador.Sys.Tools.StringFunctions.vbCrLf() + "Der Wechsel der Abschreibungsvariante von degressiv auf linear ist nur zulässig wenn im laufenden Buchungsintervall noch keine Abschreibungsbuchungen vorgenommen wurden."));
 				return false;
@@ -389,7 +389,7 @@ public class Assets_UniqueNumberValidation : dorrador.BusinessTasks.Base.Updates
         {
 
             string sAssetNumber = gsGetXMLText(oUpdate.sXmlNewValues, "txtAssetNumber", "");
-            if (dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "AssetID", "tdAssets", "AssetNumber=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sAssetNumber), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClientDatabase))
+            if (dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "AssetID", "tdAssets", "AssetNumber=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sAssetNumber), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 oClientInfo.oErrors.bAdd(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Validierungsfehler beim Speichern der Anlage." + dorrador.Sys.Tools.StringFunctions.vbCrLf() + "Die Anlagennummer ist bereits vergeben."));
                 return false;

@@ -23,7 +23,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
             // Bereitstellung Infos
             if (!oXml.loadXML(oUpdate.sXmlNewValues))
             {
-                BasicFunctions.LogSysEvent(oXml.parseError.reason, "dorrador", wfEnumEventLogEntryTypes.wfEventError);
+                BasicFunctions.LogSysEvent(oXml.parseError.reason, "dorrador", wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "XML konnte nicht gelesen werden!"));
                 return false;
             }
@@ -58,14 +58,14 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
             Recordset oRecordset = null;
             string sSql = string.Empty;
             // Copy-Recordset
-            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", sCopyTable, sDataViewField + "=" + DataTools.gsStr2Sql(sOrigDataViewName), string.Empty, string.Empty, wfEnumDataSources.wfSQLSystem);
+            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", sCopyTable, sDataViewField + "=" + DataTools.gsStr2Sql(sOrigDataViewName), string.Empty, string.Empty, wfEnumDataSources.wfDataSourceData);
             while (!oRecordset.EOF)
             {
                 // The key is overwritten before the insert statement is built, so the statement
                 // carries the new name.
                 oRecordset[sDataViewField].Value = sNewDataViewName;
                 sSql = DataTools.gsGetInsertStmt(oRecordset, sCopyTable);
-                DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfSQLSystem);
+                DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData);
                 oRecordset.MoveNext();
             }
 

@@ -40,7 +40,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                 sXmlNew = oUpdate.sXmlNewValues;
                 sDimensionType = XmlFunctions.gsGetXMLText(oUpdate.sXmlNewValues, "cboDimensionType", "0");
                 // bestimmen ob SN
-                bIsSerialNumber = DataMethods.glGetDBValue(oClientInfo, "IsSerialNumber", "tdDimensionTypes inner join tdDimensions on tdDimensionTypes.DimensionTypeID = tdDimensions.DimensionType ", "DimensionID=" + lRecordID.ToString(), 0, wfEnumDataSources.wfSQLData) != 0;
+                bIsSerialNumber = DataMethods.glGetDBValue(oClientInfo, "IsSerialNumber", "tdDimensionTypes inner join tdDimensions on tdDimensionTypes.DimensionTypeID = tdDimensions.DimensionType ", "DimensionID=" + lRecordID.ToString(), 0, wfEnumDataSources.wfDataSourceData) != 0;
                 //wenn Serienprüfung
                 if (bIsSerialNumber)
                 {
@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     // Dimensions that are not serial numbers never keep a format.
                     DataMethods2.glDBUpdate(oClientInfo, "tdDimensions", "DimensionFormat=''", "DimensionID=" + lRecordID.ToString());
                     // Charge leeren
-                    bIsCharge = DataMethods.glGetDBValue(oClientInfo, "IsCharge", "tdDimensionTypes inner join tdDimensions on tdDimensionTypes.DimensionTypeID = tdDimensions.DimensionType ", "DimensionID=" + lRecordID.ToString(), 0, wfEnumDataSources.wfSQLData) != 0;
+                    bIsCharge = DataMethods.glGetDBValue(oClientInfo, "IsCharge", "tdDimensionTypes inner join tdDimensions on tdDimensionTypes.DimensionTypeID = tdDimensions.DimensionType ", "DimensionID=" + lRecordID.ToString(), 0, wfEnumDataSources.wfDataSourceData) != 0;
                     if (bIsCharge) DataMethods2.glDBDelete(oClientInfo, "tdDimensionValues", "DimensionID=" + lRecordID.ToString());
                 }
 

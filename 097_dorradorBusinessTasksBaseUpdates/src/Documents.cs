@@ -28,7 +28,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
             {
                 if (!TableDefFunctions.gbBuildUpdateExpression(oClientInfo, oUpdate.sXmlOrigValues, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/base/Documents/tableDocuments.xml", ref sRemainUpDateSql, ref sErrMsg, true))
                 {
-                    oClientInfo.oErrors.bAdd(0, sErrMsg, "", wfEnumErrorTypes.wfConstraintError);
+                    oClientInfo.oErrors.bAdd(0, sErrMsg, "", wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                 if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(oUpdate.sXmlNewValues, "txtDocumentDesc", "")))
                 {
                     sErrMsg = Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie eine Bezeichnung an.");
-                    oClientInfo.oErrors.bAdd(0, sErrMsg, "", wfEnumErrorTypes.wfConstraintError);
+                    oClientInfo.oErrors.bAdd(0, sErrMsg, "", wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -208,7 +208,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
             if (!mbMyUpdate(oClientInfo, oUpdate, DataTypeFunctions.glCInt(sRecordID)))
             {
                 sErrMsg = Dictionary.gsTranslate(oClientInfo, "Fehler beim Update 'meiner Felder'");
-                oClientInfo.oErrors.bAdd(0, sErrMsg, "", wfEnumErrorTypes.wfConstraintError);
+                oClientInfo.oErrors.bAdd(0, sErrMsg, "", wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
 
@@ -235,7 +235,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
 
             string sSql, sDataSql;
             // userbezogenes Dokument noch nicht im tdDocumentsUserSettings eingetragen?
-            if (!DataMethods.gbDBExists(oClientInfo, "*", "tdDocumentsUserSettings", "DocumentID=" + lDocumentID.ToString() + " AND UserInitials=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), wfEnumDataSources.wfSQLData))
+            if (!DataMethods.gbDBExists(oClientInfo, "*", "tdDocumentsUserSettings", "DocumentID=" + lDocumentID.ToString() + " AND UserInitials=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), wfEnumDataSources.wfDataSourceData))
             {
                 //INSERT
                 sSql = "INSERT tdDocumentsUserSettings(DocumentID,UserInitials,IsMyFavorit) VALUES($1$,$2$,$3$)";

@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
             XmlDocument oXml = new XmlDocument();
             if (!oXml.loadXML(oUpdate.sXmlNewValues))
             {
-                BasicFunctions.LogSysEvent(oXml.parseError.reason, "dorrador", wfEnumEventLogEntryTypes.wfEventError);
+                BasicFunctions.LogSysEvent(oXml.parseError.reason, "dorrador", wfEnumEventLogEntryTypes.Error);
                 return false;
             }
 

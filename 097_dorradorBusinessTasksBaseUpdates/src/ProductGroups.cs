@@ -18,7 +18,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
             // or when it equals the source, there is nothing to copy into.
             if (oUpdate.sNewRecordID.bIsNullOrEmpty() || oUpdate.sNewRecordID == oUpdate.sCopySourceID) return true;
             string sTable = "tdProductGroupAttributes";
-            var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "AttributeName", sTable, "ProductGroup=" + oUpdate.sCopySourceID.gs2Sql(), "", "", PublicEnums.wfEnumDataSources.ADOConnection);
+            var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "AttributeName", sTable, "ProductGroup=" + oUpdate.sCopySourceID.gs2Sql(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!frs.EOF)
             {
                 string sWhere = "ProductGroup=@ProductGroup AND AttributeName=@AttributeName";
@@ -27,7 +27,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                 P.AddParam("AttributeName", frs[0].sValue);
                 // The existence check skips attribute names the new group already has, so a
                 // repeated run adds no duplicate rows.
-                if (!DataMethods.gbDBExistsPQ(oClientInfo, "AttributeName", sTable, sWhere, P, PublicEnums.wfEnumDataSources.ADOConnection))
+                if (!DataMethods.gbDBExistsPQ(oClientInfo, "AttributeName", sTable, sWhere, P, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     string sSQL = "INSERT INTO " + sTable + " (ProductGroup,AttributeName) " +
                                   " VALUES(@ProductGroup, @AttributeName) ";

@@ -14,10 +14,10 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
             {
                 // values
                 string key = "ValueName like 'WebPortalParams_PublicProposalPageValues[_]%[_]" + lAppointmentVariantID.ToString() + "[_]_%'";
-                DataMethods2.glDBDelete(oClientInfo, "tsClientValues", key, PublicEnums.wfEnumDataSources.ADOCommand);
+                DataMethods2.glDBDelete(oClientInfo, "tsClientValues", key, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // pages
                 string key2 = "ValueName like 'WebPortalParams_PublicProposalPageNumber[_]%[_]" + lAppointmentVariantID.ToString() + "'";
-                DataMethods2.glDBDelete(oClientInfo, "tsClientValues", key2, PublicEnums.wfEnumDataSources.ADOCommand);
+                DataMethods2.glDBDelete(oClientInfo, "tsClientValues", key2, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             return true;
         }

@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     // not count as a duplicate.
                     if (recordId.bIsNotNullOrEmpty())
                         wherecondition = wherecondition + " AND LevelId <>" + DataTypeFunctions.glCInt(recordId);
-                    if (DataMethods.gbDBExists(oClientInfo, "LevelNumber", "tdReminderLevels", wherecondition, PublicEnums.wfEnumDataSources.ADOConnection))
+                    if (DataMethods.gbDBExists(oClientInfo, "LevelNumber", "tdReminderLevels", wherecondition, PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         errorMessage = Dictionary.gsTranslate(oClientInfo, "Die $1 ist bereits vergeben, bitte wählen Sie eine andere.").Replace("$1", Dictionary.gsGetDBFieldDescription(oClientInfo, "LevelNumber", oClientInfo.oClientProperties.sCurrentLanguage, "tdReminderLevels"));
                         oClientInfo.oErrors.bAdd(0, errorMessage);

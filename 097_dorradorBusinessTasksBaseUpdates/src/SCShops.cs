@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     String sWhere  = "ShopID=" + sFromID;
 
                     ors = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere,
-                                                        "", "", PublicEnums.wfEnumDataSources.DB);
+                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     
                     // An empty source gives EOF at once, so no rows are copied and the table is
                     // left as it was.
@@ -77,7 +77,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     String sWhere  = "ShopID=" + sFromID;
 
                     ors = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere,
-                                                        "", "", PublicEnums.wfEnumDataSources.DB);
+                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!ors.EOF)
                     {
@@ -109,7 +109,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     String sWhere  = "ShopID=" + sFromID;
 
                     ors = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere,
-                                                        "", "", PublicEnums.wfEnumDataSources.DB);
+                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!ors.EOF)
                     {
@@ -135,7 +135,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     String sWhere  = "ShopID=" + sFromID;
 
                     ors = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere,
-                                                        "", "", PublicEnums.wfEnumDataSources.DB);
+                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!ors.EOF)
                     {
@@ -164,7 +164,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     String sWhere  = "ShopID=" + sFromID;
 
                     ors = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere,
-                                                        "", "", PublicEnums.wfEnumDataSources.DB);
+                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!ors.EOF)
                     {
@@ -195,7 +195,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     String sWhere  = "ShopID=" + sFromID;
 
                     ors = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere,
-                                                        "", "", PublicEnums.wfEnumDataSources.DB);
+                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!ors.EOF)
                     {
@@ -224,7 +224,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     String sWhere  = "ShopID=" + sFromID;
 
                     ors = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere,
-                                                        "", "", PublicEnums.wfEnumDataSources.DB);
+                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!ors.EOF)
                     {
@@ -256,7 +256,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     String sWhere  = "ShopID=" + sFromID;
 
                     ors = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere,
-                                                        "", "", PublicEnums.wfEnumDataSources.DB);
+                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!ors.EOF)
                     {
@@ -286,7 +286,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     String sWhere  = "ShopID=" + sFromID;
 
                     ors = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere,
-                                                        "", "", PublicEnums.wfEnumDataSources.DB);
+                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!ors.EOF)
                     {
@@ -315,7 +315,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     String sWhere  = "ShopID=" + sFromID;
 
                     ors = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere,
-                                                        "", "", PublicEnums.wfEnumDataSources.DB);
+                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!ors.EOF)
                     {
@@ -343,7 +343,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     String sWhere  = "ShopID=" + sFromID;
 
                     ors = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere,
-                                                        "", "", PublicEnums.wfEnumDataSources.DB);
+                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!ors.EOF)
                     {
@@ -372,7 +372,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     String sWhere  = "ShopID=" + sFromID;
 
                     ors = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere,
-                                                        "", "", PublicEnums.wfEnumDataSources.DB);
+                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!ors.EOF)
                     {
@@ -402,7 +402,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     String sWhere  = "ShopID=" + sFromID;
 
                     ors = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere,
-                                                        "", "", PublicEnums.wfEnumDataSources.DB);
+                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!ors.EOF)
                     {

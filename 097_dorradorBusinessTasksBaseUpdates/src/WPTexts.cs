@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
             Recordset rs;
 
             //EntityID = 5700: Texte
-            rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", "EntityID=5700 AND RecordID=" + lSourceRecordID.ToString(), "", "", PublicEnums.wfEnumDataSources.dsDefault);
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", "EntityID=5700 AND RecordID=" + lSourceRecordID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // A source text with no attributes has nothing to copy, which counts as success.
             if (rs.EOF)

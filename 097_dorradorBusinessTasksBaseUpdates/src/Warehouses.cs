@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     DataTypeFunctions.glCInt(objXMLNewVal.selectSingleNode("//*/cboWarehouseType").text);
                 sExclusions = DataMethods.gsGetDBValue(oClientInfo, "MovementExclusion", "tdWarehouseTypes",
                                                        "WarehouseTypeID=" + lngWarehouseType, "",
-                                                       PublicEnums.wfEnumDataSources.DB);
+                                                       PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // alten Lock löschen
                 StockLock.gbResetLock(oClientInfo, DataTypeFunctions.glCInt(sRecordID), "Warehouse");

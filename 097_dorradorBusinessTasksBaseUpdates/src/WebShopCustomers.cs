@@ -50,7 +50,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                         if (TableDefFunctions.gbBuildInsertExpression(oClientInfo, sXmlNew, oUpdate.sAppPath+
                             "/ie50/base/Webshop/WebShopCustomers/tableWebShopCustomers.xml", ref sColValues, ref sColNames, ref sErrText,true) == false )
                             { 
-                            oClientInfo.oErrors.bAdd(0, sErrText, "",PublicEnums.wfEnumErrorTypes.Warning, 0);
+                            oClientInfo.oErrors.bAdd(0, sErrText, "",PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
                             return false; 
                             }
                             if(sColValues.bIsNotNullOrEmpty()){
@@ -92,7 +92,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                       	"/ie50/base/Webshop/WebShopCustomers/tableWebShopCustomers.xml", ref sColValues, 
 						ref sErrText, true) == false )
                     {
-                          oClientInfo.oErrors.bAdd(0, sErrText, "",PublicEnums.wfEnumErrorTypes.Warning, 0);
+                          oClientInfo.oErrors.bAdd(0, sErrText, "",PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning, 0);
                           return false;
                     }
 

@@ -63,14 +63,14 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     oClientInfo.oErrors.bAdd(sError2);
                     return false;
                 }
-                else if (DataMethods.gbDBExists(oClientInfo, "ProductID", "tdWebShopProducts", "DirectCallName=" + DataTools.gsStr2Sql(sDirectCallName) + " AND ProductID<>" + lRecordID.ToString(), PublicEnums.wfEnumDataSources.dsDefault))
+                else if (DataMethods.gbDBExists(oClientInfo, "ProductID", "tdWebShopProducts", "DirectCallName=" + DataTools.gsStr2Sql(sDirectCallName) + " AND ProductID<>" + lRecordID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     string sError2 = Dictionary.gsTranslate(oClientInfo, "Der Direktname '$1' wurde bereits vergeben.");
                     sError2 = StringFunctions.Replace(sError2, "$1", sDirectCallName);
                     oClientInfo.oErrors.bAdd(sError2);
                     return false;
                 } 
-                else if (DataMethods.gbDBExists(oClientInfo, "ProductID", "tdWebShopProductDirectNames", "DirectCallName=" + DataTools.gsStr2Sql(sDirectCallName) + " AND ProductID<>" + lRecordID.ToString(), PublicEnums.wfEnumDataSources.dsDefault))
+                else if (DataMethods.gbDBExists(oClientInfo, "ProductID", "tdWebShopProductDirectNames", "DirectCallName=" + DataTools.gsStr2Sql(sDirectCallName) + " AND ProductID<>" + lRecordID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     string sError2 = Dictionary.gsTranslate(oClientInfo,"Der Direktname '$1' wurde bereits vergeben.");
                     sError2 = StringFunctions.Replace(sError2, "$1", sDirectCallName);
@@ -88,7 +88,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                 //--Felder tdWebShopProducts
                 if (!TableDefFunctions.gbBuildUpdateExpression(oClientInfo, sOrigValues, sNewValues, oUpdate.sAppPath + "/ie50/base/Webshop/WebShopProducts/tableWebShopProducts.xml", ref sSQL, ref sError, true, -1))
                 {
-                    oClientInfo.oErrors.bAdd(0, sError, "", PublicEnums.wfEnumErrorTypes.etAppMessage, 0);
+                    oClientInfo.oErrors.bAdd(0, sError, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -113,7 +113,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                 //--Felder tdWebShopProducts
                 if (!TableDefFunctions.gbBuildInsertExpression(oClientInfo, sNewValues, oUpdate.sAppPath + "/ie50/base/Webshop/WebShopProducts/tableWebShopProducts.xml", ref sSQLCols, ref sSQLValues, ref sError, true, -1))
                 {
-                    oClientInfo.oErrors.bAdd(0, sError, "", PublicEnums.wfEnumErrorTypes.etAppMessage, 0);
+                    oClientInfo.oErrors.bAdd(0, sError, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 

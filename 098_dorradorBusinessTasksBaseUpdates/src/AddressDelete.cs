@@ -40,7 +40,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				const string sTable = "tsAddressEntities ae  INNER JOIN tsEntities e ON ae.EntityName=e.EntityName";
 				Recordset rs = DataMethods.grsGetDBRecordset( oClientInfo, "ae.AddressIDField, e.DBTableName", sTable,
 															  "", "", "",
-															  wfEnumDataSources.wfModuleList );
+															  wfEnumDataSources.wfDataSourceData );
 
 				string sClause;
 				// Each row names a table and the column in it that refers to an address; the
@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 					// One remaining reference is enough, so the loop stops at the first match
 					// without deleting.
 					if ( DataMethods.gbDBExists( oClientInfo, rs[ "AddressIDField" ].sValue, rs[ "DBTableName" ].sValue,
-												 sClause, wfEnumDataSources.wfCurrentDB ) )
+												 sClause, wfEnumDataSources.wfDataSourceData ) )
 						return;
 
 					rs.MoveNext();

@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 					// Read before the delete, while the owning record still exists; 0 means the
 					// record has no address.
 					lAddressID = DataMethods.glGetDBValue( oClientInfo, "AddressID", sDBTableName, sClause, 0,
-														   wfEnumDataSources.wfCurrentDB );
+														   wfEnumDataSources.wfDataSourceData );
 
 				}
 

@@ -38,22 +38,22 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 													   "BaseEditName=" + oUpdate.sEditName.gsStr2Sql()
 													   + " AND PageIndex=" + oUpdate.lPageIndex,
 													   "",
-													   wfEnumDataSources.wfModuleList );
+													   wfEnumDataSources.wfDataSourceData );
 			// A GeneralTable entry for this page means the log is written against the parent
 			// record, so bJump selects the parent IDs below.
 			if ( sEntity.bIsNullOrEmpty() )
 				sEntity = DataMethods.gsGetDBValue( oClientInfo, "EntityName", "tsBaseEdit",
 													"BaseEditName=" + oUpdate.sEditName.gsStr2Sql(),
 													"",
-													wfEnumDataSources.wfModuleList );
+													wfEnumDataSources.wfDataSourceData );
 			else
 				bJump = true;
 			int lEntityID = DataMethods.glGetDBValue( oClientInfo, "EntityID", "tsEntities",
 													  "EntityName=" + sEntity.gsStr2Sql(), 0,
-													  wfEnumDataSources.wfModuleList );
+													  wfEnumDataSources.wfDataSourceData );
 
 			int lLogType  = DataMethods.glGetDBValue(oClientInfo, "LogType", "tsChangeLogTables", 
-												"EntityID=" + lEntityID, 0, wfEnumDataSources.wfCurrentDB);
+												"EntityID=" + lEntityID, 0, wfEnumDataSources.wfDataSourceData);
 
 			int    lActionType;
 			int    lEntityRecordID;
@@ -97,12 +97,12 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 														 "BaseEditName=" + oUpdate.sEditName.gsStr2Sql()
 														 + " AND PageIndex=" + oUpdate.lPageIndex,
 														 "",
-														 wfEnumDataSources.wfModuleList );
+														 wfEnumDataSources.wfDataSourceData );
 			if ( sGeneralTemplate.bIsNullOrEmpty() ) {
 
 				sMsg = Dictionary.gsTranslate( oClientInfo,
 											   "Interner Fehler beim Speichern des Log (General Template fehlt) !" );
-				oClientInfo.oErrors.bAdd( 0, sMsg, "", wfEnumErrorTypes.wfSystemError, 0 );
+				oClientInfo.oErrors.bAdd( 0, sMsg, "", wfEnumErrorTypes.wfErrorTypeError, 0 );
 				return false;
 
 			}
@@ -132,7 +132,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 
 					sMsg = Dictionary.gsTranslate( oClientInfo,
 												   "Interner Fehler beim Speichern des Log (Templateermittlung)!" );
-					oClientInfo.oErrors.bAdd( 0, sMsg, "", wfEnumErrorTypes.wfSystemError, 0 );
+					oClientInfo.oErrors.bAdd( 0, sMsg, "", wfEnumErrorTypes.wfErrorTypeError, 0 );
 					return false;
 
 				}
@@ -144,7 +144,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 
 					sMsg = Dictionary.gsTranslate( oClientInfo,
 												   "Interner Fehler beim Speichern des Log (Datenermittlung)!" );
-					oClientInfo.oErrors.bAdd( 0, sMsg, "", wfEnumErrorTypes.wfSystemError, 0 );
+					oClientInfo.oErrors.bAdd( 0, sMsg, "", wfEnumErrorTypes.wfErrorTypeError, 0 );
 					return false;
 
 				}

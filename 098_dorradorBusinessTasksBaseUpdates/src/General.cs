@@ -31,11 +31,11 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 
 			// Werte aus tsBaseEditUpdates lesen
 			sEditName = oUpdate.sEditName;
-			rsTable = DataMethods.grsGetDBRecordset(oClientInfo, "GeneralTemplate,GeneralTable,GeneralIndex,GeneralIndexType,GeneralIndexAuto,ChangeDateAuto,GeneralDataSource", "tsBaseEditUpdates", "BaseEditName=" + sEditName.gs2Sql() + " AND PageIndex=" + oUpdate.lPageIndex.ToString(),"", "", PublicEnums.wfEnumDataSources.VisibleArea);
+			rsTable = DataMethods.grsGetDBRecordset(oClientInfo, "GeneralTemplate,GeneralTable,GeneralIndex,GeneralIndexType,GeneralIndexAuto,ChangeDateAuto,GeneralDataSource", "tsBaseEditUpdates", "BaseEditName=" + sEditName.gs2Sql() + " AND PageIndex=" + oUpdate.lPageIndex.ToString(),"", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (rsTable.EOF)
 			{
 				sMsg = Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Speichern (General Template fehlt) !");
-				oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.SEVERE, 0);
+				oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 				return false;
 			}
 			sTable = rsTable.Fields["GeneralTable"].sValue;
@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 					if (!TableDefFunctions.gbBuildUpdateExpression(oClientInfo, "<values></values>", oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/" + rsTable.Fields["GeneralTemplate"].sValue, ref sUpdateFields, ref sMsg, true))
 					{
 						sMsg = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, sTable, sMsg);
-						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.SEVERE, 0);
+						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 						return false;
 					}
 				}
@@ -63,7 +63,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				else if (!TableDefFunctions.gbBuildUpdateExpression(oClientInfo, oUpdate.sXmlOrigValues, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/" + rsTable.Fields["GeneralTemplate"].sValue, ref sUpdateFields, ref sMsg, true))
 				{
 					sMsg = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, sTable, sMsg);
-					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.SEVERE, 0);
+					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 
 				}
@@ -71,7 +71,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				// Unique-Check the Template entsprechend Unique-Flag
 				if (!mbCheckUnique(oClientInfo, oUpdate, rsTable.Fields["GeneralTemplate"].sValue, ref sMsg, true))
 				{
-					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.SEVERE, 0);
+					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -79,14 +79,14 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				if (sUpdateFields.bIsNotNullOrEmpty())
 				{
 					// Datenbankzuordnung
-					string sEntity = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tsBaseEdit", "BaseEditName=" + sEditName.gs2Sql(),"", PublicEnums.wfEnumDataSources.VisibleArea);
-					var noDefault = DataMethods.gbGetDBValue(oClientInfo, "NoDefaultClause", "tsBaseEdit", "BaseEditName=" + sEditName.gs2Sql(), false, PublicEnums.wfEnumDataSources.VisibleArea);
+					string sEntity = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tsBaseEdit", "BaseEditName=" + sEditName.gs2Sql(),"", PublicEnums.wfEnumDataSources.wfDataSourceData);
+					var noDefault = DataMethods.gbGetDBValue(oClientInfo, "NoDefaultClause", "tsBaseEdit", "BaseEditName=" + sEditName.gs2Sql(), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					string sDBDefaultClause;
 					if (noDefault) sDBDefaultClause = ""; 
 					else 
-					sDBDefaultClause = DataMethods.gsGetDBValue(oClientInfo, "DBDefaultClause", "tsEntities", "EntityName=" + DataTools.gsStr2Sql(sEntity), "", PublicEnums.wfEnumDataSources.VisibleArea);
+					sDBDefaultClause = DataMethods.gsGetDBValue(oClientInfo, "DBDefaultClause", "tsEntities", "EntityName=" + DataTools.gsStr2Sql(sEntity), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-					string sDBTableName = DataMethods.gsGetDBValue(oClientInfo, "DBTableName", "tsEntities", "EntityName=" + DataTools.gsStr2Sql(sEntity), "", PublicEnums.wfEnumDataSources.VisibleArea);
+					string sDBTableName = DataMethods.gsGetDBValue(oClientInfo, "DBTableName", "tsEntities", "EntityName=" + DataTools.gsStr2Sql(sEntity), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (sTable.Trim().ToLower() != sDBTableName.Trim().ToLower()) sDBDefaultClause = ""; // Datenbankvorgabe der Stammtabelle nur bei Stammtabelle ermitteln
 					sDBDefaultClause = StringFunctions.Replace(sDBDefaultClause, "$Database$", oClientInfo.oClientProperties.get_sCurrentDatabase(false), true);
 					sDBDefaultClause = StringFunctions.Replace(sDBDefaultClause, "$User$", oClientInfo.oClientProperties.sCurrentUser, true);
@@ -133,14 +133,14 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 							sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern: Ein Datensatz mit diesem Schlüssel existiert bereits!");
 						}
 						else sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten!") + " " + sNewFields;
-						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.SEVERE, 0);
+						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 						return false;
 					}
 
 					// Unique-Check the Template entsprechend Unique-Flag
 					if (!mbCheckUnique(oClientInfo, oUpdate, rsTable.Fields["GeneralTemplate"].sValue, ref sMsg, false))
 					{
-							oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.SEVERE, 0);
+							oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 							return false;
 					}
 				}
@@ -153,7 +153,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				if (!TableDefFunctions.gbBuildInsertExpression(oClientInfo, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/" + rsTable.Fields["GeneralTemplate"].sValue, ref sNewFields, ref sUpdateFields, ref sMsg, true))
 				{
 					sMsg = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, sTable, sMsg);
-					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.SEVERE, 0);
+					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 
 				}
@@ -161,7 +161,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				// Unique-Check the Template entsprechend Unique-Flag
 				if (!mbCheckUnique(oClientInfo, oUpdate, rsTable.Fields["GeneralTemplate"].sValue, ref sMsg, true))
 				{
-					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.SEVERE, 0);
+					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
 				}
 
@@ -233,14 +233,14 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 							sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern: Ein Datensatz mit diesem Schlüssel existiert bereits!");
 						}
 						else sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten !") + " " + sTempRecordID;
-						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.SEVERE, 0);
+						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 						return false;
 					}
 
 					// Unique-Check the Template entsprechend Unique-Flag
 					if (!mbCheckUnique(oClientInfo, oUpdate, rsTable.Fields["GeneralTemplate"].sValue, ref sMsg, false))
 					{
-						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.SEVERE, 0);
+						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 						return false;
 					}
 				}
@@ -260,7 +260,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 			TableDef TableDef = new TableDef();
 			if (!TableDef.bInit(oClientInfo, oUpdate.sAppPath + "/ie50/" + sTemplate)) return false;
 
-			sEntity = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tsBaseEdit", "BaseEditName=" + oUpdate.sEditName.gs2Sql(), "", PublicEnums.wfEnumDataSources.VisibleArea);
+			sEntity = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tsBaseEdit", "BaseEditName=" + oUpdate.sEditName.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (sEntity.bIsNullOrEmpty())
 			{
 				sMsg = Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Speichern (Unique: Entity fehlt) !");
@@ -291,7 +291,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 			// Es greift nur bei External- oder UniqueField
 
 			// Entity-RecordSet
-			Recordset rsEntity = DataMethods.grsGetDBRecordset(oClientInfo, "DBIndexField,DBIndexFieldType,ExternalIndexField,DBTableName,Datasource,UniqueField", "tsEntities", "EntityName=" + DataTools.gsStr2Sql(sEntity), "", "", PublicEnums.wfEnumDataSources.VisibleArea);
+			Recordset rsEntity = DataMethods.grsGetDBRecordset(oClientInfo, "DBIndexField,DBIndexFieldType,ExternalIndexField,DBTableName,Datasource,UniqueField", "tsEntities", "EntityName=" + DataTools.gsStr2Sql(sEntity), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 		    if (rsEntity.EOF)
 				return true;
 
@@ -303,7 +303,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				return true;
 			if (StringFunctions.Right(value, 1) == "*")
 			{
-				if (DataMethods.gbGetDBValue(oClientInfo, "Numeric", "tdBaseNumberFormats", "EntityName=" + DataTools.gsStr2Sql(sEntity), false, PublicEnums.wfEnumDataSources.InMemory))
+				if (DataMethods.gbGetDBValue(oClientInfo, "Numeric", "tdBaseNumberFormats", "EntityName=" + DataTools.gsStr2Sql(sEntity), false, PublicEnums.wfEnumDataSources.wfDataSourceData))
 				{
 					sMsg = Dictionary.gsTranslate(oClientInfo, "Keine gültige Nummer angegeben");
 					return false;

@@ -20,16 +20,16 @@ namespace dorrador.BusinessTasks.Base.Updates.General
             if (lProductID == 0)
                 return;
 
-            if (lProductID > 0 && DataMethods.gbDBExists(oClientInfo, "*", "tdWebshopProducts", "ProductID=" + lProductID, PublicEnums.wfEnumDataSources.InMemory))
+            if (lProductID > 0 && DataMethods.gbDBExists(oClientInfo, "*", "tdWebshopProducts", "ProductID=" + lProductID, PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 string sLanguage = GeneralProperties.gsGetGeneralProperty(oClientInfo, "InternalLanguage", "D", 0, 0);
-                Recordset rsProduct = DataMethods.grsGetDBRecordset(oClientInfo, "Name1, Name2, Matchcode, ProductNumber", "tdProducts", "ProductID=" + lProductID, "", "", PublicEnums.wfEnumDataSources.InMemory);
+                Recordset rsProduct = DataMethods.grsGetDBRecordset(oClientInfo, "Name1, Name2, Matchcode, ProductNumber", "tdProducts", "ProductID=" + lProductID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-                string sDirectCallName = DataMethods.gsGetDBValue(oClientInfo, "DirectCallName", "tdWebShopProducts", "ProductID=" + lProductID,"", PublicEnums.wfEnumDataSources.InMemory);
+                string sDirectCallName = DataMethods.gsGetDBValue(oClientInfo, "DirectCallName", "tdWebShopProducts", "ProductID=" + lProductID,"", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!string.IsNullOrEmpty(sDirectCallName))
                     mbInsertEntry(oClientInfo, sLanguage, sDirectCallName, rsProduct);
 
-                FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "DirectCallName, LanguageID", "tdWebShopProductDirectNames", "DirectCallName IS NOT NULL AND ProductID=" + lProductID,"", "", PublicEnums.wfEnumDataSources.InMemory);
+                FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "DirectCallName, LanguageID", "tdWebShopProductDirectNames", "DirectCallName IS NOT NULL AND ProductID=" + lProductID,"", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!frs.EOF)
                 {
                     mbInsertEntry(oClientInfo, frs[1].sValue, frs[0].sValue, rsProduct);
@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
                 sValuesSql += "," + rsProductInfos["Name1"].sValue.gs2Sql() + "," + rsProductInfos["Name2"].sValue.gs2Sql() + "," + rsProductInfos["Matchcode"].sValue.gs2Sql();
             }
 
-            if (!DataMethods.gbDBExists(oClientInfo, "InvalidDirectCallName", "tdWebShopProductInvalidDirectName", "InvalidDirectCallName=" + sDirectCallName.gs2Sql(), PublicEnums.wfEnumDataSources.InMemory))
+            if (!DataMethods.gbDBExists(oClientInfo, "InvalidDirectCallName", "tdWebShopProductInvalidDirectName", "InvalidDirectCallName=" + sDirectCallName.gs2Sql(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopProductInvalidDirectName (" + sFieldsSql + ") VALUES (" + sValuesSql + ")");
         }
 

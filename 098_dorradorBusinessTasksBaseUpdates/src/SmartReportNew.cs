@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
                 pa.AddParam("ReportID", lReportID);
 
                 //nur standard reports sind in dieser Tabelle
-                if (DataMethods.gbDBExistsPQ(oClientInfo, "ReportID", "tdStandardSmartReports", "ReportID=@ReportID", pa, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.ewfDataSourceSystem))
+                if (DataMethods.gbDBExistsPQ(oClientInfo, "ReportID", "tdStandardSmartReports", "ReportID=@ReportID", pa, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     // Built-in system reports are listed in tdStandardSmartReports and may never
                     // be edited. The message points the user to making a copy instead.
@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
                 int lOldReportID = DataTypeFunctions.glCInt(oUpdate.sCopySourceID);
                 // A copy source that does not exist in the system data source makes the save fail
                 // without a message.
-                if (!DataMethods.gbDBExists(oClientInfo, "*", "tdSmartREports", "ReportID="+lOldReportID.ToString(), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.ewfDataSourceSystem))
+                if (!DataMethods.gbDBExists(oClientInfo, "*", "tdSmartREports", "ReportID="+lOldReportID.ToString(), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                     return false;
 
                 //Zugriffsrechte auf DMS-Ebene prüfen
@@ -139,7 +139,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 
                 // The copy takes these menu and grouping properties from the source. The copy
                 // always belongs to the current user, whatever the source's owner was.
-                Recordset rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "LabelPrintEntity, ReportGroup, ShowInMenu,AllowWebportal", "tdSmartReports", "ReportID=" + lOldReportID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.ewfDataSourceSystem);
+                Recordset rsReport = DataMethods.grsGetDBRecordset(oClientInfo, "LabelPrintEntity, ReportGroup, ShowInMenu,AllowWebportal", "tdSmartReports", "ReportID=" + lOldReportID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!rsReport.EOF)
                 {
                     string sReportProps = "LabelPrintEntity=" + rsReport["LabelPrintEntity"].sValue.gs2Sql() + ",";

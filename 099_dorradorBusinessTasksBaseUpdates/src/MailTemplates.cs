@@ -112,11 +112,11 @@ namespace dorrador.BusinessTasks.Base.Updates.Marketing
                     "tdDocumentReferences INNER JOIN tsDocumentReferenceTypes ON " +
                     "tdDocumentReferences.TypeID=tsDocumentReferenceTypes.TypeID",
                     "EntityName='MailTemplates' AND ReferenceID=" + lCopySourceID, "", "",
-                    PublicEnums.wfEnumDataSources.enumwfAdmin);
+                    PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!oRS.EOF)
                 {
                     int lTypeID = DataMethods.glGetDBValue(oClientInfo, "TypeID", "tsDocumentReferenceTypes",
-                        "EntityName='MailTemplates'", 0, PublicEnums.wfEnumDataSources.enumwfAdmin);
+                        "EntityName='MailTemplates'", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // Without a reference type for MailTemplates no links can be added, and the
                     // fetched document IDs are skipped.
                     if (lTypeID > 0)

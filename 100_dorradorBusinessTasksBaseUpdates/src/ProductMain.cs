@@ -47,7 +47,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
 				// therefore never reaches the database.
 				if (!Entities.gbCheckUnique(oClientInfo, "Products", sqlText, oUpdate.sXmlNewValues, ref sMsg))
 				{
-					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.errError);
+					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 					return false;
 				}
 
@@ -70,14 +70,14 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
 				// See mbCheckUpdateValues.
 				if (!mbCheckUpdateValues(oClientInfo, oUpdate, ref sMsg))
                 {
-					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.errError);
+					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
 				if (!TableDefFunctions.gbBuildUpdateExpression(oClientInfo, oUpdate.sXmlOrigValues, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/base/products/tableproducts.xml", ref sqlCommand, ref sMsg, true))
 				{
 					sMsg = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdProducts", sMsg);
-					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.errError);
+					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 					return false;
 				}
 				
@@ -191,7 +191,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
 				if (!TableDefFunctions.gbBuildInsertExpression(oClientInfo, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/base/products/tableproducts.xml", ref sqlInsert, ref sqlInsertValues, ref sMsg, true))
                 {
 					sMsg = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdProducts", sMsg);
-					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.errError);
+					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 					return false;
 				}
 
@@ -233,7 +233,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
                     sqlText = DataTypeFunctions.gsCStr(RecordID.glGetNextRecordID(oClientInfo, "tdProducts"));
 					if (!Entities.gbCheckUnique(oClientInfo, "Products", sqlText, oUpdate.sXmlNewValues, ref sMsg))
 					{
-						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.errError);
+						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 						return false;
 					}
                     // A copied product starts without discount and commission flags unless the
@@ -268,13 +268,13 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
 			if (!xmlDocNew.loadXML(oUpdate.sXmlNewValues))
 			{
 				sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductMain-1) !");
-				oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.errError);
+				oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return false;
 			}
 			else if (!xmlDocOrig.loadXML(oUpdate.sXmlOrigValues))
 			{
 				sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductMain-2)!");
-				oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.errError);
+				oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return false;
 			}
 			else
@@ -439,7 +439,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
 								if (StockLock.glSetLock(oClientInfo, lRecordID, "Products", sExclusion, 0, sProductNumber, sProductNumber, "*") == 0)
 								{
 									sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen der Artikelsperre");
-									oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.errError);
+									oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 									return false;
 								}
 							}
@@ -483,7 +483,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
 					if (DataMethods2.glDBUpdate(oClientInfo, "tdProducts", sqlInsert, sqlInsertValues) != 1)
 					{
 						sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler beim Übertragen des Internen Wertes 2 - Datansatz kopieren!");
-						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.errError);
+						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 						return false;
 					}
 					//MemoText des Originalartikels übernehmen

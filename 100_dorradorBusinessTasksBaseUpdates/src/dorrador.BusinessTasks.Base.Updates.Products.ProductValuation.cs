@@ -99,17 +99,17 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
 
             if (!oXmlNew.loadXML(sNewValues))
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-1) !"), "", wfEnumErrorTypes.wfErrError);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-1) !"), "", wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
             else if (!oXmlOrig.loadXML(sOrigValues))
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-2)!"), "", wfEnumErrorTypes.wfErrError);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-2)!"), "", wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
             else if (oXmlNew.documentElement == null)
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-2a)!"), "", wfEnumErrorTypes.wfErrError);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-2a)!"), "", wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
 
@@ -379,7 +379,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
             }
 
             iOrigReplaceNullValuation = DataMethods.glGetDBValue(oClientInfo, "ReplaceNullValuation", "tdProducts",
-                "ProductID=" + lRecordID.ToString(), 0, wfEnumDataSources.wfSourceSQL);
+                "ProductID=" + lRecordID.ToString(), 0, wfEnumDataSources.wfDataSourceData);
             // The same reason applies when the stored ReplaceNullValuation is 9. This value is
             // read from the database, not from the original XML.
             if (iOrigReplaceNullValuation == 9) // Lieferantenpreis
@@ -470,7 +470,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
                 Recordset rsMoveIO = DataMethods.grsGetDBRecordset(oClientInfo,
                     "AllowNegative,StockUnit,StockWithDrawalType,StockWithDrawalProcedure,DivisionDependency",
                     "tdProducts", "ProductID=" + lRecordID.ToString(),
-                    "", "", wfEnumDataSources.wfSourceSQL);
+                    "", "", wfEnumDataSources.wfDataSourceData);
                 if (!rsMoveIO.EOF)
                 {
                     string sStockUnit = "";
@@ -548,7 +548,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
                 sAddFieldAssignments = "ProductID=" + lRecordID.ToString() +
                                        " AND DivisionNr=0 AND VariantID=0";
                 iOrigMainWarehouse = DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo",
-                    sAddFieldAssignments, 0, wfEnumDataSources.wfSourceSQL);
+                    sAddFieldAssignments, 0, wfEnumDataSources.wfDataSourceData);
                 // The division-0 row's stored MainWarehouse is compared with the division-specific
                 // key (iMainWhKeyDiv), and the division row further down with iMainWhKey. The
                 // logging block uses the same crossed pairing, so any change here has to be made
@@ -562,7 +562,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
                                        " AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString() +
                                        " AND VariantID=0";
                 iOrigMainWarehouseDiv = DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo",
-                    sAddFieldAssignments, 0, wfEnumDataSources.wfSourceSQL);
+                    sAddFieldAssignments, 0, wfEnumDataSources.wfDataSourceData);
                 if (iOrigMainWarehouseDiv != iMainWhKey)
                     blnAllwaysWrite = true;
             }
@@ -633,7 +633,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
                         sSQL2 = StringFunctions.Replace(sSQL2, "$4$", sMainWhKey, true);
                     if (DataMethods2.glDBExecute(oClientInfo, sSQL2) == 0)
                     {
-                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-3)!"), "", wfEnumErrorTypes.wfErrError);
+                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-3)!"), "", wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                 }
@@ -683,7 +683,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
                         sSQL2 = StringFunctions.Replace(sSQL2, "$4$", sMainWhKeyDiv, true);
                     if (DataMethods2.glDBExecute(oClientInfo, sSQL2) == 0)
                     {
-                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-4)!"), "", wfEnumErrorTypes.wfErrError);
+                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-4)!"), "", wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                 }
@@ -750,7 +750,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
 
                 if (DataMethods2.glDBUpdate(oClientInfo, "tdProductStockInfo", sSQL, sValWhere) == 0)
                 {
-                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-5)!"), "", wfEnumErrorTypes.wfErrError);
+                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-5)!"), "", wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
                 else
@@ -828,7 +828,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
                         rsOrig = DataMethods.grsGetDBRecordset(oClientInfo,
                         "AllowNegative,StockUnit,StockWithDrawalType,StockWithDrawalProcedure,DivisionDependency,LockTypes," + sChgField,
                         "tdProducts", "ProductID=" + lRecordID.ToString(),
-                        "", "", wfEnumDataSources.wfSourceSQL);
+                        "", "", wfEnumDataSources.wfDataSourceData);
                     }
                     if (NewAllowNegative != null && NewAllowNegative.text.bIsNotNullOrEmpty())
                         sSQL += ",AllowNegative=" + DataTypeFunctions.glCInt(NewAllowNegative.text).ToString();
@@ -875,7 +875,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
                     var dr = DataMethods2.glDBUpdate(oClientInfo, "tdProducts", sSQL, sValWhere);
                     if (dr == 0)
                     {
-                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-6)!"), "", wfEnumErrorTypes.wfErrError);
+                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern aufgetreten (ProductValuation-6)!"), "", wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                     else
@@ -887,7 +887,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
                             rsNew = DataMethods.grsGetDBRecordset(oClientInfo,
                             "AllowNegative,StockUnit,StockWithDrawalType,StockWithDrawalProcedure,DivisionDependency,LockTypes," + sChgField,
                             "tdProducts", "ProductID=" + lRecordID.ToString(),
-                            "", "", wfEnumDataSources.wfSourceSQL);
+                            "", "", wfEnumDataSources.wfDataSourceData);
 
                             // A procedure that was null before and 0 now is logged as unchanged.
                             if (!rsNew.EOF && !rsOrig.EOF)
@@ -915,7 +915,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
                         Recordset rsSetup = DataMethods.grsGetDBRecordset(oClientInfo,
                         "ProductID,BaseUnit,BaseDecimals,MainSupplier,StockUnit",
                         "tdProducts", "ProductID=" + lRecordID.ToString(),
-                        "", "", wfEnumDataSources.wfSourceSQL);
+                        "", "", wfEnumDataSources.wfDataSourceData);
 
                         // The unit is read back from the database after the update, so it is the
                         // unit that was just stored.
@@ -927,7 +927,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
                         {
                             if (!StockLock.gbResetLock(oClientInfo, lRecordID, "Products"))
                             {
-                                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Löschen der Artikelsperre"), "", wfEnumErrorTypes.wfErrError);
+                                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Löschen der Artikelsperre"), "", wfEnumErrorTypes.wfErrorTypeError);
                                 return false;
                             }
                             if (DataTypeFunctions.glCInt(NewProductLockType.text) != 0)
@@ -941,7 +941,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
                                     // lock covers exactly this product.
                                     if (StockLock.glSetLock(oClientInfo, lRecordID, "Products", sMovEx, 0, sPrimaryKeyProduct, sPrimaryKeyProduct, "*") == 0)
                                     {
-                                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen der Artikelsperre"), "", wfEnumErrorTypes.wfErrError);
+                                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen der Artikelsperre"), "", wfEnumErrorTypes.wfErrorTypeError);
                                         return false;
                                     }
                                 }

@@ -23,7 +23,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             if (sRecordID.bIsNullOrEmpty()) sRecordID = oUpdate.sNewRecordID;
 
             // PCI 14145
-            lDiscountListType = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DiscountListType", "tdDiscountLists", "DiscountListID=" + DataTypeFunctions.glCInt(sRecordID), 0, wfEnumDataSources.wfDataSourceProvider);
+            lDiscountListType = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DiscountListType", "tdDiscountLists", "DiscountListID=" + DataTypeFunctions.glCInt(sRecordID), 0, wfEnumDataSources.wfDataSourceData);
             // Type 0 means a normal list here; any other list that named this one as its action
             // list loses that link.
             if (lDiscountListType == 0)
@@ -34,15 +34,15 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             {
                 // A list referenced by customers or customer groups must stay a normal list, so a
                 // non-zero type is refused while such references exist.
-                if (DataMethods.gbDBExists(oClientInfo, "DiscountListID", "tdCustomers", "DiscountListID=" + DataTypeFunctions.glCInt(sRecordID), wfEnumDataSources.wfDataSourceProvider))
+                if (DataMethods.gbDBExists(oClientInfo, "DiscountListID", "tdCustomers", "DiscountListID=" + DataTypeFunctions.glCInt(sRecordID), wfEnumDataSources.wfDataSourceData))
                 {
-                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Diese Rabattliste wird im Kundenstamm verwendet und kann daher nicht in eine Aktionsliste geändert werden."), "", wfEnumErrorTypes.wfError, 0);
+                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Diese Rabattliste wird im Kundenstamm verwendet und kann daher nicht in eine Aktionsliste geändert werden."), "", wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
-                if (DataMethods.gbDBExists(oClientInfo, "DiscountListID", "tdCustomerGroups", "DiscountListID=" + DataTypeFunctions.glCInt(sRecordID), wfEnumDataSources.wfDataSourceProvider))
+                if (DataMethods.gbDBExists(oClientInfo, "DiscountListID", "tdCustomerGroups", "DiscountListID=" + DataTypeFunctions.glCInt(sRecordID), wfEnumDataSources.wfDataSourceData))
                 {
-                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Diese Rabattliste wird im Kundengruppenstamm verwendet und kann daher nicht in eine Aktionsliste geändert werden."), "", wfEnumErrorTypes.wfError, 0);
+                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Diese Rabattliste wird im Kundengruppenstamm verwendet und kann daher nicht in eine Aktionsliste geändert werden."), "", wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
             }
@@ -50,7 +50,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             /*Erste Fehler: Der neue Eintrag fuehrt zu einem Kreis*/
             if (mbCheckRecursive(oClientInfo, DataTypeFunctions.glCInt(sRecordID), DataTypeFunctions.glCInt(sRecordID)))
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Einstellung der Basispreisliste führt zu einer Ringverkettung und kann daher nicht gespeichert werden."), "", wfEnumErrorTypes.wfError, 0);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Einstellung der Basispreisliste führt zu einer Ringverkettung und kann daher nicht gespeichert werden."), "", wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             // ID 0 means no base list, which ends the chain.
             if (lCurrentID == 0) return false;
 
-            lBaseDiscountListID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BaseDiscountList", "tdDiscountLists", "DiscountListID=" + lCurrentID, 0, wfEnumDataSources.wfDataSourceProvider);
+            lBaseDiscountListID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BaseDiscountList", "tdDiscountLists", "DiscountListID=" + lCurrentID, 0, wfEnumDataSources.wfDataSourceData);
             if (lBaseDiscountListID == 0) return false;
             if (lBaseDiscountListID == lCurrentID) return true;//Der Datensatz ist mit sich selbst als Basis verlinkt
 

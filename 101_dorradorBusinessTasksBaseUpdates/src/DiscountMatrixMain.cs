@@ -22,7 +22,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
 
 
             // PCI 14145
-            lMatrixType = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DiscountMatrixType", "tdDiscountMatrixMain", "MainMatrixID=" + DataTypeFunctions.glCInt(sRecordID), 0, wfEnumDataSources.wfDataSourceProvider);
+            lMatrixType = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DiscountMatrixType", "tdDiscountMatrixMain", "MainMatrixID=" + DataTypeFunctions.glCInt(sRecordID), 0, wfEnumDataSources.wfDataSourceData);
             // A normal matrix (type 0) cannot serve as action matrix, so every reference to it as
             // ActionDiscountMatrix is cleared.
             if (lMatrixType == 0)
@@ -33,7 +33,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             /*Erste Fehler: Der neue Eintrag fuehrt zu einem Kreis*/
             if (mbCheckRecursive(oClientInfo, DataTypeFunctions.glCInt(sRecordID), DataTypeFunctions.glCInt(sRecordID)))
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Einstellung der Basispreismatrix führt zu einer Ringverkettung und kann daher nicht gespeichert werden."), "", wfEnumErrorTypes.wfError, 0);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Einstellung der Basispreismatrix führt zu einer Ringverkettung und kann daher nicht gespeichert werden."), "", wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
@@ -50,7 +50,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
 
             if (lCurrentID == 0) return false;
 
-            lBaseDiscountMatrixID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BaseDiscountMatrix", "tdDiscountMatrixMain", "MainMatrixID=" + lCurrentID, 0, wfEnumDataSources.wfDataSourceProvider);
+            lBaseDiscountMatrixID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BaseDiscountMatrix", "tdDiscountMatrixMain", "MainMatrixID=" + lCurrentID, 0, wfEnumDataSources.wfDataSourceData);
             if (lBaseDiscountMatrixID == 0) return false;
             if (lBaseDiscountMatrixID == lCurrentID) return true;//Der Datensatz ist mit sich selbst als Basis verlinkt
 

@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             xmlData = new XmlDocument();
             if (xmlData.loadXML(oUpdate.sXmlNewValues) == false)
             {
-                oClientInfo.oErrors.bAdd(0, xmlData.parseError.reason, "", wfEnumErrorTypes.wfError, 0);
+                oClientInfo.oErrors.bAdd(0, xmlData.parseError.reason, "", wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
@@ -47,7 +47,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
                 {
                     string sMessage;
                     sMessage = Dictionary.gsTranslate(oClientInfo, "Sie können einen Vertrag nicht mit sich selbst verknüpfen.");
-                    oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfError, 0);
+                    oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
             }
@@ -62,7 +62,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
                 // Field order matters: the VALUES placeholders $01 to $07 and the rsRecords
                 // indexes 2 to 6 follow this list.
                 saFields = "ContractOrderID" +", "+"ContractID" +", "+"OrderType" +", "+ "PrintQuantity" + ", " + "ContractTermID" + ", " + "BatchPrint" + ", " + "DueDateFirst";
-                rsRecords = DataMethods.grsGetDBRecordset(oClientInfo, saFields, "tdSalesOrderContractOrders", "ContractID=" + lCopySourceRecordID, "", "", wfEnumDataSources.wfDataSourceProvider);
+                rsRecords = DataMethods.grsGetDBRecordset(oClientInfo, saFields, "tdSalesOrderContractOrders", "ContractID=" + lCopySourceRecordID, "", "", wfEnumDataSources.wfDataSourceData);
                 while (rsRecords.EOF == false)
                 {
                     // Each copied row needs its own fresh ContractOrderID; the source ID in column

@@ -31,7 +31,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             xmlData = new XmlDocument();
             if (xmlData.loadXML(oUpdate.sXmlNewValues) == false)
             {
-                oClientInfo.oErrors.bAdd(0, xmlData.parseError.reason, "", wfEnumErrorTypes.wfError, 0);
+                oClientInfo.oErrors.bAdd(0, xmlData.parseError.reason, "", wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             if (sStateDesc.bIsNullOrEmpty())
             {
                 sMessage = Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie eine Bezeichnung an.");
-                oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfError, 0);
+                oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
             //StateDesc muss eindeutig sein
@@ -84,10 +84,10 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
 
                 // On update the row itself is excluded, so saving an unchanged description does
                 // not collide with itself.
-                if (DataMethods.gbDBExists(oClientInfo, "StateID", sTable, "StateID<>" + lStateID + " AND StateDesc=" + sStateDesc.gs2Sql(), wfEnumDataSources.wfDataSourceProvider))
+                if (DataMethods.gbDBExists(oClientInfo, "StateID", sTable, "StateID<>" + lStateID + " AND StateDesc=" + sStateDesc.gs2Sql(), wfEnumDataSources.wfDataSourceData))
                 {
                     sMessage = Dictionary.gsTranslate(oClientInfo, "Diese Bezeichnung wurde bereits in einem anderen Status vergeben, bitte geben Sie eine andere Bezeichnung an.");
-                    oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfError, 0);
+                    oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -103,10 +103,10 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             }
             else
             {
-                if (DataMethods.gbDBExists(oClientInfo, "StateID", sTable, "StateDesc=" + sStateDesc.gs2Sql(), wfEnumDataSources.wfDataSourceProvider))
+                if (DataMethods.gbDBExists(oClientInfo, "StateID", sTable, "StateDesc=" + sStateDesc.gs2Sql(), wfEnumDataSources.wfDataSourceData))
                 {
                     sMessage = Dictionary.gsTranslate(oClientInfo, "Diese Bezeichnung wurde bereits in einem anderen Status vergeben, bitte geben Sie eine andere Bezeichnung an.");
-                    oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfError, 0);
+                    oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 

@@ -28,7 +28,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             xmlDataTexts = new XmlDocument();
             if (xmlDataTexts.loadXML(oUpdate.sXmlNewValues) == false)
             {
-                oClientInfo.oErrors.bAdd(0, xmlDataTexts.parseError.reason, "", wfEnumErrorTypes.wfError, 0);
+                oClientInfo.oErrors.bAdd(0, xmlDataTexts.parseError.reason, "", wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             if (sTextDesc.bIsNullOrEmpty())
             {
                 sMessage = Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie eine Bezeichnung an!");
-                oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfError, 0);
+                oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
             

@@ -29,7 +29,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             rsRecords = DataMethods.grsGetDBRecordset(oClientInfo, "PriceGroupProduct,Quantity,Price",
                                                       "tdPriceMatrix",
                                                       "PriceGroupCustomer=" + sOldRecordID.gs2Sql(),
-                                                      "", "", wfEnumDataSources.wfDataSourceProvider);
+                                                      "", "", wfEnumDataSources.wfDataSourceData);
             while (rsRecords.EOF == false)
             {
                 // Each row gets a new MatrixID; only the customer group column is replaced,
@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             rsRecords = DataMethods.grsGetDBRecordset(oClientInfo, "PriceGroupProduct,Quantity,Discount,MainMatrixID",
                                                       "tdDiscountMatrix",
                                                       "PriceGroupCustomer=" + sOldRecordID.gs2Sql(),
-                                                      "", "", wfEnumDataSources.wfDataSourceProvider);
+                                                      "", "", wfEnumDataSources.wfDataSourceData);
             while (rsRecords.EOF == false)
             {
                 // MainMatrixID is copied as is, so copied discount rows stay in the same main

@@ -29,7 +29,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             rsRecords = DataMethods.grsGetDBRecordset(oClientInfo, "PriceGroupCustomer,Quantity,Price",
                                                       "tdPriceMatrix",
                                                       "PriceGroupProduct=" + sOldRecordID.gs2Sql(),
-                                                      "", "", wfEnumDataSources.wfDataSourceProvider);
+                                                      "", "", wfEnumDataSources.wfDataSourceData);
             while (rsRecords.EOF == false)
             {
                 // Each row gets a new MatrixID; only the product group column is replaced,
@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             rsRecords = DataMethods.grsGetDBRecordset(oClientInfo, "PriceGroupCustomer,Quantity,Discount,MainMatrixID",
                                                       "tdDiscountMatrix",
                                                       "PriceGroupProduct=" + sOldRecordID.gs2Sql(),
-                                                      "", "", wfEnumDataSources.wfDataSourceProvider);
+                                                      "", "", wfEnumDataSources.wfDataSourceData);
             while (rsRecords.EOF == false)
             {
                 // MainMatrixID is kept, so copied discount rows belong to the same main matrix as

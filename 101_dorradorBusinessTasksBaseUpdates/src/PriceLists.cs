@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
 
 
             // PCI 14145
-            lPriceListType = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PriceListType", "tdPriceLists", "PriceListID=" + DataTypeFunctions.glCInt(sRecordID), 0, wfEnumDataSources.wfDataSourceProvider);
+            lPriceListType = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PriceListType", "tdPriceLists", "PriceListID=" + DataTypeFunctions.glCInt(sRecordID), 0, wfEnumDataSources.wfDataSourceData);
             // Type 0 means a normal list; other lists referencing it as ActionPriceList lose that
             // link.
             if (lPriceListType == 0)
@@ -35,15 +35,15 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             {
                 // A list used by customers or customer groups must stay normal, so a non-zero type
                 // is refused.
-                if (DataMethods.gbDBExists(oClientInfo, "PriceListID", "tdCustomers", "PriceListID=" + DataTypeFunctions.glCInt(sRecordID), wfEnumDataSources.wfDataSourceProvider))
+                if (DataMethods.gbDBExists(oClientInfo, "PriceListID", "tdCustomers", "PriceListID=" + DataTypeFunctions.glCInt(sRecordID), wfEnumDataSources.wfDataSourceData))
                 {
-                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Diese Preisliste wird im Kundenstamm verwendet und kann daher nicht in eine Aktionsliste geändert werden."), "", wfEnumErrorTypes.wfError, 0);
+                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Diese Preisliste wird im Kundenstamm verwendet und kann daher nicht in eine Aktionsliste geändert werden."), "", wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
-                if (DataMethods.gbDBExists(oClientInfo, "PriceListID", "tdCustomerGroups", "PriceListID=" + DataTypeFunctions.glCInt(sRecordID), wfEnumDataSources.wfDataSourceProvider))
+                if (DataMethods.gbDBExists(oClientInfo, "PriceListID", "tdCustomerGroups", "PriceListID=" + DataTypeFunctions.glCInt(sRecordID), wfEnumDataSources.wfDataSourceData))
                 {
-                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Diese Preisliste wird im Kundengruppenstamm verwendet und kann daher nicht in eine Aktionsliste geändert werden."), "", wfEnumErrorTypes.wfError, 0);
+                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Diese Preisliste wird im Kundengruppenstamm verwendet und kann daher nicht in eine Aktionsliste geändert werden."), "", wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
             }
@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             /*Erste Fehler: Der neue Eintrag fuehrt zu einem Kreis*/
             if (mbCheckRecursive(oClientInfo, DataTypeFunctions.glCInt(sRecordID), DataTypeFunctions.glCInt(sRecordID)))
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Einstellung der Basispreisliste führt zu einer Ringverkettung und kann daher nicht gespeichert werden."), "", wfEnumErrorTypes.wfError, 0);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Einstellung der Basispreisliste führt zu einer Ringverkettung und kann daher nicht gespeichert werden."), "", wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
 
             if (lCurrentID == 0) return false;
 
-            lBasePriceListID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BasePriceList", "tdPriceLists", "PriceListID=" + lCurrentID, 0, wfEnumDataSources.wfDataSourceProvider);
+            lBasePriceListID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BasePriceList", "tdPriceLists", "PriceListID=" + lCurrentID, 0, wfEnumDataSources.wfDataSourceData);
             if (lBasePriceListID == 0) return false;
             if (lBasePriceListID == lCurrentID) return true;//Der Datensatz ist mit sich selbst als Basis verlinkt
 

@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             xmlData = new XmlDocument();
             if (xmlData.loadXML(oUpdate.sXmlNewValues) == false)
             {
-                oClientInfo.oErrors.bAdd(0, xmlData.parseError.reason, "", wfEnumErrorTypes.wfError, 0);
+                oClientInfo.oErrors.bAdd(0, xmlData.parseError.reason, "", wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 

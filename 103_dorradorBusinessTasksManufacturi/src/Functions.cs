@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             int lNewComponentNumber = lGetNewVersionID(oClientInfo);
             string sSql;
 
-            Recordset oProduct = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", string.Concat("ProductID=", lProductID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSQLDatabase);
+            Recordset oProduct = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", string.Concat("ProductID=", lProductID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (oProduct.EOF) return 0;
             string sDescriptionText = oProduct.Fields["Name1"].sValue;
             // Name1 is used as the description only when it is filled and the general property
@@ -346,7 +346,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             if (lOpen != lClose)
             {
                 oClientInfo.oErrors.bAdd(0, "Fehler bei der Klammersetzung in der Formel:" + sFormula, "",
-                                        dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfSilentError, 0);
+                                        dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return decimal.Zero;
             }
 
@@ -442,7 +442,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 if (!DataTypeFunctions.IsNumeric(sFormula))
                 {
                     oClientInfo.oErrors.bAdd(0, "Fehler beim berechnen der Formel:" + sFormula, "",
-                                            dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfSilentError, 0);
+                                            dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return decimal.Zero;
                 }
                 else
@@ -2013,7 +2013,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                                         }
                                         catch (Exception exE)
                                         {
-                                            oClientInfo.LogSysEvent(exE.ToString(), dorrador.Sys.Tools.wfEnumEventLogEntryTypes.wfSysEventLogEntryTypeError);
+                                            oClientInfo.LogSysEvent(exE.ToString(), dorrador.Sys.Tools.wfEnumEventLogEntryTypes.Error);
                                         }
                                     }
                                 }
@@ -2427,7 +2427,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                     if (DataMethods2.glDBExecute(oClientInfo, sSql) == 0)
                     {
                         oClientInfo.oErrors.bAdd(0, "Error in lGetVersionDimensionID:Creating new DimensionType", "",
-                                        dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfSilentError, 0);
+                                        dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         return -1;
                     }
                 }
@@ -2446,7 +2446,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                     if (DataMethods2.glDBExecute(oClientInfo, sSql) == 0)
                     {
                         oClientInfo.oErrors.bAdd(0, "Error in lGetVersionDimensionID:Creating new Dimension", "",
-                                        dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfSilentError, 0);
+                                        dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         return -1;
                     }
                 }
@@ -2457,7 +2457,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             catch (Exception ex)
             {
                 oClientInfo.oErrors.bAdd(0, "Error in lGetVersionDimensionID:" + ex.Message, "",
-                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfSilentError, 0);
+                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
         }
@@ -2480,7 +2480,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 if (oRS.EOF)
                 {
                     oClientInfo.oErrors.bAdd(0, "Error in lGetVersionDimensionValueID:DimensionType 'Version' not found", "",
-                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfSilentError, 0);
+                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     lVersionDimensionValueID = -1;
                 }
                 else
@@ -2495,7 +2495,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 if (oRS.EOF)
                 {
                     oClientInfo.oErrors.bAdd(0, "Error in lGetVersionDimensionValueID:Dimension 'Version not found", "",
-                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfSilentError, 0);
+                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return -1;
                 }
                 else
@@ -2508,7 +2508,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             catch (Exception ex)
             {
                 oClientInfo.oErrors.bAdd(0, "Error in lGetVersionDimensionValueID:" + ex.Message, "",
-                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfSilentError, 0);
+                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
             }
             return lVersionDimensionValueID;
         }
@@ -2532,7 +2532,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 if (oRS.EOF)
                 {
                     oClientInfo.oErrors.bAdd(0, "Error in lGetNewVersionDimensionValueID:DimensionType 'Version' not found", "",
-                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfSilentError, 0);
+                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     lVersionDimensionValueID = -1;
                 }
                 else
@@ -2547,7 +2547,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 if (oRS.EOF)
                 {
                     oClientInfo.oErrors.bAdd(0, "Error in lGetNewVersionDimensionValueID:Dimension 'Version not found", "",
-                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfSilentError, 0);
+                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     lVersionDimensionValueID = -1;
                     return lVersionDimensionValueID;
                 }
@@ -2561,7 +2561,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                     {
                         lVersionDimensionValueID = -1;
                         oClientInfo.oErrors.bAdd(0, "Error in lGetNewVersionDimensionValueID:Couldn't create DimensionValues:" + lNewVersionID.ToString() + ":Version:" +
-                            lVersionValue.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfSilentError, 0);
+                            lVersionValue.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         return lVersionDimensionValueID;
                     }
                     else
@@ -2574,7 +2574,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             catch (Exception ex)
             {
                 oClientInfo.oErrors.bAdd(0, "Error in lGetVersionDimensionValueID:" + ex.Message, "",
-                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfSilentError, 0);
+                                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
             }
             return lVersionDimensionValueID;
 

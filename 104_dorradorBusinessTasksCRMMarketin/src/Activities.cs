@@ -1022,7 +1022,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 						// whole result is empty rather than a partial <DOC>.
 						if (!SysEvents.gbRaiseAfterEventObject(oClientInfo, "PlaceHolders", "SetCustomPlaceholders2", string.Empty, CustomPlaceholder, ref errInfCustomContact))
 						{
-							oClientInfo.oErrors.bAdd(0, errInfCustomContact, "", wfEnumErrorTypes.WfAppError, 0);
+							oClientInfo.oErrors.bAdd(0, errInfCustomContact, "", wfEnumErrorTypes.wfErrorTypeError, 0);
 							return "";
 						}
 
@@ -1675,7 +1675,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 				CustomPlaceholder.set_Prop("NewText", oClientInfo.oSessionCache.gsGetValue("Placeholder", "Replace", sPlaceholder, ""));
 				if (!SysEvents.gbRaiseAfterEventObject(oClientInfo, "PlaceHolders", "SetCustomPlaceholders", string.Empty, CustomPlaceholder, ref errInf))
 				{
-					oClientInfo.oErrors.bAdd(0, errInf, "", wfEnumErrorTypes.WfAppError, 0);
+					oClientInfo.oErrors.bAdd(0, errInf, "", wfEnumErrorTypes.wfErrorTypeError, 0);
 					return "";
 				}
 

@@ -45,7 +45,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // clash with the alias "a" used in the final query.
             sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + " WHERE " + sWhere + ")";
 
-            sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql("AddressAttributes"), "", wfEnumDataSources.wfCache);
+            sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql("AddressAttributes"), "", wfEnumDataSources.wfDataSourceData);
             if (bIsNotNullOrEmpty(sXMLDynTargetGroup))
             {
                 oXMLDynTargetGroups.loadXML(sXMLDynTargetGroup);
@@ -136,7 +136,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             sFields = "a.AddressID";
             sTables = "tdAddresses a";
 
-            rsResult = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, "", "", PublicEnums.wfEnumDataSources.wfCache);
+            rsResult = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return rsResult;
         }
@@ -151,7 +151,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
         }
         public string gsGetConfig(ClientInfo oClientInfo, int lTargetGroupID, string sDynamicGroupName)
         {
-            string sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfCache);
+            string sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (bIsNullOrEmpty(sXMLDynTargetGroup))
                 sXMLDynTargetGroup = "<Values></Values>";
 

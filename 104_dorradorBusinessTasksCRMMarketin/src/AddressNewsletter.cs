@@ -36,7 +36,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             
 
-            sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql("AddressNewsletter"), "", wfEnumDataSources.wfCache);
+            sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql("AddressNewsletter"), "", wfEnumDataSources.wfDataSourceData);
             if (bIsNotNullOrEmpty(sXMLDynTargetGroup))
             {
                 XmlDocument oXMLDynTargetGroups = new XmlDocument();
@@ -71,7 +71,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             sFields = "a.AddressID";
             sTables = "tdAddresses a";
 
-            rsResult = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, "", "", PublicEnums.wfEnumDataSources.wfCache);
+            rsResult = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return rsResult;
         }
@@ -86,7 +86,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
         }
         public string gsGetConfig(ClientInfo oClientInfo, int lTargetGroupID, string sDynamicGroupName)
         {
-            string sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfCache);
+            string sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (bIsNullOrEmpty(sXMLDynTargetGroup))
                 sXMLDynTargetGroup = "<Values></Values>";
 

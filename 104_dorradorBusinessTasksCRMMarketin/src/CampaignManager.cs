@@ -159,7 +159,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             string sTableAddress = "";
             string sCommonTable = "";
 
-            lTargetGroupID = DataMethods.glGetDBValue(oClientInfo, "TargetGroup", "tdCampaigns", "CampaignID=" + lCampaignID, 0, wfEnumDataSources.wfCache);
+            lTargetGroupID = DataMethods.glGetDBValue(oClientInfo, "TargetGroup", "tdCampaigns", "CampaignID=" + lCampaignID, 0, wfEnumDataSources.wfDataSourceData);
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sWhere, ref sTables);
 
             if (bIsNotNullOrEmpty(sWhere))
@@ -181,7 +181,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             }
 
-            Recordset rsMarketingAddresses = DataMethods.grsGetDBRecordset(oClientInfo, "ca.AddressID", sCommonTable, sTableAddress, "", "", wfEnumDataSources.wfCache);
+            Recordset rsMarketingAddresses = DataMethods.grsGetDBRecordset(oClientInfo, "ca.AddressID", sCommonTable, sTableAddress, "", "", wfEnumDataSources.wfDataSourceData);
 
             // AbsolutePosition is used as the array index, so this relies on it counting from 0
             // and on RecordCount being exact.

@@ -25,7 +25,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sClause, ref sTables);
             // Base selection of the target group; the district filter narrows it further.
             sClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + " WHERE " + sClause + ")";
-            string sConfig = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("ClientsByRegion"), "", PublicEnums.wfEnumDataSources.wfDataCache);
+            string sConfig = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("ClientsByRegion"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (sConfig.bIsNotNullOrEmpty())
             {
                 objOutput.loadXML(sConfig);
@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // LEFT JOIN keeps addresses without a customer record, but those cannot satisfy the
             // EXISTS filter when one is active.
             sTables = "tdAddresses a LEFT JOIN tdCustomers ON tdCustomers.AddressID = a.AddressID";
-            Recordset objResult = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sClause, "", "", PublicEnums.wfEnumDataSources.wfDataCache);
+            Recordset objResult = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             return objResult;
         }
 
@@ -72,7 +72,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
         public string gsGetConfig(ClientInfo oClientInfo, int lTargetGroupID, string sDynamicGroupName)
         {
-            string sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfDataCache);
+            string sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // An empty root element gives callers a loadable document when nothing is stored.
             if (sResult.bIsNullOrEmpty())
                 sResult = "<Values></Values>";

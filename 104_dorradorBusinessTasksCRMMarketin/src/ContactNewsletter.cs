@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             var sAddressFilter = sWhere;
             sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + " WHERE " + sWhere + ")";
 
-            sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql("ContactNewsletter"), "", wfEnumDataSources.wfCache);
+            sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql("ContactNewsletter"), "", wfEnumDataSources.wfDataSourceData);
             if (bIsNotNullOrEmpty(sXMLDynTargetGroup))
             {
                 XmlDocument oXMLDynTargetGroups = new XmlDocument();
@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             sFields = "a.AddressID";
             sTables = "tdAddresses a";
 
-            rsResult = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, "", "", PublicEnums.wfEnumDataSources.wfCache);
+            rsResult = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return rsResult;
         }
@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
         }
         public string gsGetConfig(ClientInfo oClientInfo, int lTargetGroupID, string sDynamicGroupName)
         {
-            string sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfCache);
+            string sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (bIsNullOrEmpty(sXMLDynTargetGroup))
                 sXMLDynTargetGroup = "<Values></Values>";
 

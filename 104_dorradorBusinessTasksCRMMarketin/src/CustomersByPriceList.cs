@@ -38,7 +38,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sWhere, ref sTables);
             sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + " WHERE " + sWhere + ")";
 
-            string sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql("CustomersByPriceList"), "", wfEnumDataSources.wfCache);
+            string sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql("CustomersByPriceList"), "", wfEnumDataSources.wfDataSourceData);
             if (bIsNotNullOrEmpty(sXMLDynTargetGroup))
             {
                 oXMLDynTargetGroups.loadXML(sXMLDynTargetGroup);
@@ -69,13 +69,13 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // The join is needed because the EXISTS clause refers to tdCustomers.
             sTables = "tdAddresses a LEFT JOIN tdCustomers ON tdCustomers.AddressID = a.AddressID";
 
-            rsResult = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, "", "", PublicEnums.wfEnumDataSources.wfCache);
+            rsResult = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return rsResult;
         }
         public string gsGetConfig(ClientInfo oClientInfo, int lTargetGroupID, string sDynamicGroupName)
         {
-            string sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfCache);
+            string sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (bIsNullOrEmpty(sXMLDynTargetGroup))
                 sXMLDynTargetGroup = "<Values></Values>";
 

@@ -38,7 +38,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // Settings are stored per target group and per DynamicGroupName. This class always
             // reads the row named "SalesProductGroups", whatever name was passed to gbUpdate or
             // gsGetConfig.
-            sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("SalesProductGroups"), "", wfEnumDataSources.wfLiveData);
+            sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("SalesProductGroups"), "", wfEnumDataSources.wfDataSourceData);
 
             // With no saved settings, only the base clause applies and the whole base group is
             // returned.
@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // join text until this point, and every subclause expects the alias "a".
             sFieldList = "a.AddressID";
             sStandardFilter = "tdAddresses a";
-            transRstAddress = DataMethods.grsGetDBRecordset(oClientInfo, sFieldList, sStandardFilter, sTargetClause, "", "", wfEnumDataSources.wfLiveData);
+            transRstAddress = DataMethods.grsGetDBRecordset(oClientInfo, sFieldList, sStandardFilter, sTargetClause, "", "", wfEnumDataSources.wfDataSourceData);
             return transRstAddress;
         }
 
@@ -120,7 +120,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // With no saved row, an empty skeleton is returned so the editor always gets both list
             // nodes.
             string sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", 
-                                    "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", wfEnumDataSources.wfLiveData);
+                                    "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", wfEnumDataSources.wfDataSourceData);
             if (sResult.bIsNullOrEmpty())
                 sResult = "<Values><ProductGroupsData></ProductGroupsData><ProductGroupsDataNo></ProductGroupsDataNo></Values>";
 
@@ -215,7 +215,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sTargetClause, ref sStandardFilter);
             sTargetClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sStandardFilter + " WHERE " + sTargetClause + ")";
 
-            sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("SalesProducts"), "", wfEnumDataSources.wfLiveData);
+            sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("SalesProducts"), "", wfEnumDataSources.wfDataSourceData);
 
             if (sResult.bIsNotNullOrEmpty())
             {
@@ -261,7 +261,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             sFieldList = "a.AddressID";
             sStandardFilter = "tdAddresses a";
-            transRstAddress = DataMethods.grsGetDBRecordset(oClientInfo, sFieldList, sStandardFilter, sTargetClause, "", "", wfEnumDataSources.wfLiveData);
+            transRstAddress = DataMethods.grsGetDBRecordset(oClientInfo, sFieldList, sStandardFilter, sTargetClause, "", "", wfEnumDataSources.wfDataSourceData);
             return transRstAddress;
         }
 
@@ -276,7 +276,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
         public string gsGetConfig(dorrador.Sys.Data.ClientInfo oClientInfo, int lTargetGroupID, string sDynamicGroupName)
         {
             string sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", 
-                                    "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", wfEnumDataSources.wfLiveData);
+                                    "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", wfEnumDataSources.wfDataSourceData);
             if (sResult.bIsNullOrEmpty())
                 sResult = "<Values><ProductsData></ProductsData><ProductsDataNo></ProductsDataNo></Values>";
 
@@ -373,7 +373,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sTargetClause, ref sStandardFilter);
             sTargetClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sStandardFilter + " WHERE " + sTargetClause + ")";
 
-            sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("SalesSerialNumbers"), "", wfEnumDataSources.wfLiveData);
+            sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("SalesSerialNumbers"), "", wfEnumDataSources.wfDataSourceData);
 
             if (sResult.bIsNotNullOrEmpty())
             {
@@ -429,7 +429,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             }
             sFieldList = "a.AddressID";
             sStandardFilter = "tdAddresses a";
-            transRstAddress = DataMethods.grsGetDBRecordset(oClientInfo, sFieldList, sStandardFilter, sTargetClause, "", "", wfEnumDataSources.wfLiveData);
+            transRstAddress = DataMethods.grsGetDBRecordset(oClientInfo, sFieldList, sStandardFilter, sTargetClause, "", "", wfEnumDataSources.wfDataSourceData);
             return transRstAddress;
         }
 
@@ -443,7 +443,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
         public string gsGetConfig(dorrador.Sys.Data.ClientInfo oClientInfo, int lTargetGroupID, string sDynamicGroupName)
         {
             string sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", 
-                                    "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", wfEnumDataSources.wfLiveData);
+                                    "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", wfEnumDataSources.wfDataSourceData);
             if (sResult.bIsNullOrEmpty())
                 sResult = "<Values><ProductID>0</ProductID><SerialNumberFrom></SerialNumberFrom><SerialNumberTo></SerialNumberTo></Values>";
 
@@ -478,7 +478,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // Unlike the other variants, the turnover variant adds no EXISTS here. The subclauses
             // below return ready-made comparisons, not subqueries.
             sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic",
-                                                                        "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("SalesTurnover"), "", wfEnumDataSources.wfLiveData);
+                                                                        "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("SalesTurnover"), "", wfEnumDataSources.wfDataSourceData);
 
             if (sResult.bIsNotNullOrEmpty())
             {
@@ -511,7 +511,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             sFieldList = "a.AddressID";
             sStandardFilter = "tdAddresses a";
-            transRstAddress = DataMethods.grsGetDBRecordset(oClientInfo, sFieldList, sStandardFilter, sTargetClause, "", "",wfEnumDataSources.wfLiveData);
+            transRstAddress = DataMethods.grsGetDBRecordset(oClientInfo, sFieldList, sStandardFilter, sTargetClause, "", "",wfEnumDataSources.wfDataSourceData);
             return transRstAddress;
         }
 
@@ -525,7 +525,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
         public string gsGetConfig(dorrador.Sys.Data.ClientInfo oClientInfo, int lTargetGroupID, string sDynamicGroupName)
         {
             string sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", 
-                                    "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", wfEnumDataSources.wfLiveData);
+                                    "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", wfEnumDataSources.wfDataSourceData);
             // The default config is an empty Values node. Missing nodes read as 0 or false, so the
             // group then has no turnover filter and only the current division counts.
             if (sResult.bIsNullOrEmpty())

@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             //read the additional filter configuration
             sXmlConfig = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic"
                 , "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" 
-                + DataTools.gsStr2Sql("SalesCharges"), "", PublicEnums.wfEnumDataSources.wfdbDefault);
+                + DataTools.gsStr2Sql("SalesCharges"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             //add additional filter for the sales charges
             if (sXmlConfig.bIsNotNullOrEmpty())
@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             sTables = "tdAddresses a";
 
             oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sTables, sWhere, "", ""
-                , PublicEnums.wfEnumDataSources.wfdbDefault);
+                , PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return oRecordset;
         }
@@ -158,7 +158,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
         {
             string sXmlConfig = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic"
                 , "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" 
-                + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfdbDefault);
+                + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (sXmlConfig.bIsNullOrEmpty())
             {
@@ -221,7 +221,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             //read the additional filter configuration
             sXmlConfig = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic"
                 , "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" 
-                + DataTools.gsStr2Sql("SalesContacts"), "", PublicEnums.wfEnumDataSources.wfdbDefault);
+                + DataTools.gsStr2Sql("SalesContacts"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             //add additional filter for the sales contacts record
             if (sXmlConfig.bIsNotNullOrEmpty())
@@ -392,7 +392,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             sTables = "tdAddresses a";
 
             oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sTables, sWhere, "", ""
-                , PublicEnums.wfEnumDataSources.wfdbDefault);
+                , PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return oRecordset;
         }
@@ -424,7 +424,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
         {
             string sXmlConfig = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic"
                 , "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" 
-                + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfdbDefault);
+                + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (sXmlConfig.bIsNullOrEmpty())
             {
@@ -505,7 +505,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             //read the additional filter configuration
             sXmlConfig = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic"
                 , "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" 
-                + DataTools.gsStr2Sql("SalesContracts"), "", PublicEnums.wfEnumDataSources.wfdbDefault);
+                + DataTools.gsStr2Sql("SalesContracts"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Without a stored config, any address with a contract that also meets the base
             // criteria is returned.
@@ -540,7 +540,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             sTables += sJoinSub; 
 
             oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sTables, sWhere, "", ""
-                , PublicEnums.wfEnumDataSources.wfdbDefault);
+                , PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return oRecordset;
         }
@@ -671,7 +671,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
         {
             string sXmlConfig = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic"
                 , "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" 
-                + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfdbDefault);
+                + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (sXmlConfig.bIsNullOrEmpty())
             {

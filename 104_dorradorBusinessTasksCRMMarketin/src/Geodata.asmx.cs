@@ -22,7 +22,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // Restricts the result to addresses of the group's base selection before the distance
             // filter is applied.
             sClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + " WHERE " + sClause + ")";
-            string sConfig = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("GeodataDistance"), "", PublicEnums.wfEnumDataSources.wfDataCache);
+            string sConfig = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("GeodataDistance"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Without a stored configuration the base selection is returned unfiltered.
             if (sConfig.bIsNotNullOrEmpty())
             {
@@ -33,7 +33,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             }
             // The alias "a" must match the alias used in the clauses above.
             sTables = "tdAddresses AS a";
-            Recordset objResult = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sClause, "", "", PublicEnums.wfEnumDataSources.wfDataCache);
+            Recordset objResult = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             return objResult;
         }
 
@@ -65,7 +65,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
         public string gsGetConfig(ClientInfo oClientInfo, int lTargetGroupID, string sDynamicGroupName)
         {
-            string sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfDataCache);
+            string sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql(sDynamicGroupName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // An empty root element gives callers a loadable document when nothing is stored.
             if (sResult.bIsNullOrEmpty())
                 sResult = "<Values></Values>";

@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             if (bOnlySingle)
             {
                 string sClause = "AddressID=@AddressID AND ContactID=@ContactID AND TypeID=@TypeID AND ReferenceID=@ReferenceID";
-                if (DataMethods.gbDBExistsPQ(oClientInfo, "EntryID", "tdAddressMarketingScores", sClause, objParams, PublicEnums.wfEnumDataSources.wfDataCache))
+                if (DataMethods.gbDBExistsPQ(oClientInfo, "EntryID", "tdAddressMarketingScores", sClause, objParams, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     return 0;
                 }
@@ -45,7 +45,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             string sSQL = "INSERT INTO tdAddressMarketingScores(EntryID,AddressID,ContactID,TypeID,ReferenceID,ScoreValue,EntryDate) VALUES(@EntryID,@AddressID,@ContactID,@TypeID,@ReferenceID,@ScoreValue,@EntryDate)";
             DataMethods2.glDBExecutePQ(oClientInfo, sSQL, objParams);
             // The old total is read before the update so the limit check can see the transition.
-            decimal cOriginalAddressScore = DataMethods.gcGetDBValuePQ(oClientInfo, "MarketingScore", "tdAddresses", "AddressID=@AddressID", objParams, 0m, PublicEnums.wfEnumDataSources.wfDataCache);
+            decimal cOriginalAddressScore = DataMethods.gcGetDBValuePQ(oClientInfo, "MarketingScore", "tdAddresses", "AddressID=@AddressID", objParams, 0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Mit dem neuen Score-Wert prüfen, ob das Score-Limit überschritten wird
             decimal cAddressScore = cOriginalAddressScore + cScoreValue;
             objParams.AddParam("AddressScore", cAddressScore);

@@ -39,7 +39,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
 			int lNewsletterID = DataMethods.glGetDBValue(oClientInfo,
 				"NewsletterID", "tdNewsletterEmissions", "EmissionID=" + lEmissionID,
-				0, PublicEnums.wfEnumDataSources.wfDataDB);
+				0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			sTableClause = "";
 			sTables = "";
@@ -105,7 +105,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			DataMethods2.glDBExecute(oClientInfo, sSql);
 			int lNewsletterContactType = DataMethods.glGetDBValue(oClientInfo, 
 				"NewsletterContactType", "tdNewsletter", "NewsletterID=" + lNewsletterID,
-				0, PublicEnums.wfEnumDataSources.wfDataDB);
+				0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			//if ContactType is defined, manipulate all addresses that have no contact defined
 			if (lNewsletterContactType == 1)
@@ -128,7 +128,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 				string sNewsletterContactGroup;
 				sNewsletterContactGroup = DataMethods.gsGetDBValue(oClientInfo,
 					"NewsletterContactGroup", "tdNewsletter", "NewsletterID=" + lNewsletterID,
-					"", PublicEnums.wfEnumDataSources.wfDataDB);
+					"", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				sSql = "UPDATE tdNewsletterJournal SET ContactID = tdContacts.ContactID " +
 					" FROM tdNewsletterJournal INNER JOIN tdContacts " +
 					" ON tdNewsletterJournal.AddressID=tdContacts.AddressID " +
@@ -219,7 +219,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			string sWhere = "EmissionID=@EmissionID";
 			int lNewsletterID = DataMethods.glGetDBValuePQ(oClientInfo,
 				"NewsletterID", "tdNewsletterEmissions", sWhere, oParams, 
-				0, PublicEnums.wfEnumDataSources.wfDataDB);
+				0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lNewsletterID == 0)
 				return sText;
 			oParams.AddParam("NewsletterID", lNewsletterID);
@@ -394,7 +394,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
 			DataMethods2.glDBUpdatePQ(oClientInfo, "tdNewsletterJournal", "ClickState=1", sWhere, oParams);
 			int lState = DataMethods.glGetDBValuePQ(oClientInfo,
-				"OpenState", "tdNewsletterJournal", sWhere, oParams, 0, PublicEnums.wfEnumDataSources.wfDataDB);
+				"OpenState", "tdNewsletterJournal", sWhere, oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// A click on a mail whose open pixel never fired is also recorded as an open,
 			// including the open score and open sales contact.
 			if (lState == 0)
@@ -412,7 +412,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			oParams.AddParam("LinkURL", sTarget);
 			sWhere = "EmissionID=@EmissionID AND LinkURL=@LinkURL";
 			int lLinkID = DataMethods.glGetDBValuePQ(oClientInfo,
-				"LinkID", "tdNewsletterJournalLinks", sWhere, oParams, 0, PublicEnums.wfEnumDataSources.wfDataDB);
+				"LinkID", "tdNewsletterJournalLinks", sWhere, oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// A link URL is stored once per emission. Later clicks on it reuse the same LinkID.
 			if (lLinkID == 0)
 			{
@@ -436,7 +436,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
 			sWhere = "EmissionID=@EmissionID";
 			int lNewsletterID = DataMethods.glGetDBValuePQ(oClientInfo,
-				"NewsletterID", "tdNewsletterEmissions", sWhere, oParams, 0, PublicEnums.wfEnumDataSources.wfDataDB);
+				"NewsletterID", "tdNewsletterEmissions", sWhere, oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lNewsletterID == 0)
 				return;
 			oParams.AddParam("NewsletterID", lNewsletterID);
@@ -503,7 +503,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			DataMethods2.glDBUpdatePQ(oClientInfo, "tdNewsletterJournal", "OpenState=1", sWhere, oParams);
 			sWhere = "EmissionID=@EmissionID";
 			int lNewsletterID = DataMethods.glGetDBValuePQ(oClientInfo,
-				"NewsletterID", "tdNewsletterEmissions", sWhere, oParams, 0, PublicEnums.wfEnumDataSources.wfDataDB);
+				"NewsletterID", "tdNewsletterEmissions", sWhere, oParams, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lNewsletterID == 0)
 				return;
 			oParams.AddParam("NewsletterID", lNewsletterID);

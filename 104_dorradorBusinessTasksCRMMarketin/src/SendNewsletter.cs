@@ -37,7 +37,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             // Only SendState=0 rows are listed. A rerun of the same emission therefore skips rows
             // already marked 1, 2 or 5.
-            oRS = DataMethods.grsGetDBRecordset(oClientInfo, "AddressID,ContactID", "tdNewsletterJournal", "EmissionID=" + lEmissionID + " AND SendState=0", "", "", wfEnumDataSources.wfSourceClientServerDatabase);
+            oRS = DataMethods.grsGetDBRecordset(oClientInfo, "AddressID,ContactID", "tdNewsletterJournal", "EmissionID=" + lEmissionID + " AND SendState=0", "", "", wfEnumDataSources.wfDataSourceData);
 
             while (!oRS.EOF)
             {
@@ -58,7 +58,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // subject and contact settings without reading the XML again for each recipient.
             int lEmissionID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "Emission", ""));
             QueryParams oQueryParams = new QueryParams("EmissionID", lEmissionID);
-            int lNewsletterID = DataMethods.glGetDBValuePQ(oClientInfo, "NewsletterID", "tdNewsletterEmissions", "EmissionID=@EmissionID", oQueryParams, 0, wfEnumDataSources.wfSourceClientServerDatabase);
+            int lNewsletterID = DataMethods.glGetDBValuePQ(oClientInfo, "NewsletterID", "tdNewsletterEmissions", "EmissionID=@EmissionID", oQueryParams, 0, wfEnumDataSources.wfDataSourceData);
             string sEMailTopic, sEMailSender, sSenderAlias;
             Recordset oRs;
             oParams.set_Prop("EmissionID", lEmissionID);
@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             sEMailTopic = XmlFunctions.gsGetXMLText(sParams, "txtEMailTopic", "");
             // The subject from sParams takes precedence. The emission's stored EMailSubject is
             // used only when the parameter is empty.
-            if (sEMailTopic.bIsNullOrEmpty()) sEMailTopic = DataMethods.gsGetDBValuePQ(oClientInfo, "EMailSubject", "tdNewsletterEmissions", "EmissionID=@EmissionID", oQueryParams, "", wfEnumDataSources.wfSourceClientServerDatabase);
+            if (sEMailTopic.bIsNullOrEmpty()) sEMailTopic = DataMethods.gsGetDBValuePQ(oClientInfo, "EMailSubject", "tdNewsletterEmissions", "EmissionID=@EmissionID", oQueryParams, "", wfEnumDataSources.wfDataSourceData);
             sEMailSender = XmlFunctions.gsGetXMLText(sParams, "txtEMailSender", "");
             sSenderAlias = XmlFunctions.gsGetXMLText(sParams, "txtSenderAlias", "");
 
@@ -75,8 +75,8 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // in sParams keeps the alias from sParams, even if that alias is empty.
             if (sEMailSender.bIsNullOrEmpty())
             {
-                sEMailSender = DataMethods.gsGetDBValuePQ(oClientInfo, "SenderEMail", "tdNewsletterEmissions", "EmissionID=@EmissionID", oQueryParams, "", wfEnumDataSources.wfSourceClientServerDatabase);
-                sSenderAlias = DataMethods.gsGetDBValuePQ(oClientInfo, "SenderAlias", "tdNewsletterEmissions", "EmissionID=@EmissionID", oQueryParams, "", wfEnumDataSources.wfSourceClientServerDatabase);
+                sEMailSender = DataMethods.gsGetDBValuePQ(oClientInfo, "SenderEMail", "tdNewsletterEmissions", "EmissionID=@EmissionID", oQueryParams, "", wfEnumDataSources.wfDataSourceData);
+                sSenderAlias = DataMethods.gsGetDBValuePQ(oClientInfo, "SenderAlias", "tdNewsletterEmissions", "EmissionID=@EmissionID", oQueryParams, "", wfEnumDataSources.wfDataSourceData);
             }
 
             // Sender and alias are merged into one address string, and only that combined value is
@@ -90,7 +90,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             oParams.set_Prop("EMailTopic", sEMailTopic);
             oParams.set_Prop("EMailSender", sEMailSender);
 
-            oRs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "SalesContactSendCreate, SalesContactSendDesc, SalesContactSendTopic, SalesContactSendType, SalesContactSendResult", "tdNewsletter", "NewsletterID=@NewsletterID", new QueryParams("NewsletterID", lNewsletterID), "", "", wfEnumDataSources.wfSourceClientServerDatabase);
+            oRs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "SalesContactSendCreate, SalesContactSendDesc, SalesContactSendTopic, SalesContactSendType, SalesContactSendResult", "tdNewsletter", "NewsletterID=@NewsletterID", new QueryParams("NewsletterID", lNewsletterID), "", "", wfEnumDataSources.wfDataSourceData);
 
             // Contact properties are set only when the newsletter has SalesContactSendCreate set.
             // Otherwise bProcessItem reads them as empty strings.
@@ -138,15 +138,15 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             saItems = StringFunctions.Split(sItemID, ".");
             lEmissionID = oParams.get_lProp("EmissionID", 0);
             QueryParams oQueryParams = new QueryParams("EmissionID", lEmissionID);
-            lNewsletterID = DataMethods.glGetDBValuePQ(oClientInfo, "NewsletterID", "tdNewsletterEmissions", "EmissionID=@EmissionID", oQueryParams, 0, wfEnumDataSources.wfSourceClientServerDatabase);
-            lCouponId = DataMethods.glGetDBValuePQ(oClientInfo, "CouponID", "tdNewsletter", "NewsletterID=@NewsletterID", new QueryParams("NewsletterID", lNewsletterID), 0, wfEnumDataSources.wfSourceClientServerDatabase);
+            lNewsletterID = DataMethods.glGetDBValuePQ(oClientInfo, "NewsletterID", "tdNewsletterEmissions", "EmissionID=@EmissionID", oQueryParams, 0, wfEnumDataSources.wfDataSourceData);
+            lCouponId = DataMethods.glGetDBValuePQ(oClientInfo, "CouponID", "tdNewsletter", "NewsletterID=@NewsletterID", new QueryParams("NewsletterID", lNewsletterID), 0, wfEnumDataSources.wfDataSourceData);
             lAddressID = DataTypeFunctions.glCInt(saItems[0]);
             lContactID = DataTypeFunctions.glCInt(saItems[1]);
             sWhere = "EmissionID=" + lEmissionID + " AND AddressID=" + lAddressID + " AND ContactID=" + lContactID;
             // Despite its name, sEMailSender holds the recipient address taken from the journal
             // row.
-            sEMailSender = DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdNewsletterJournal", sWhere, "", wfEnumDataSources.wfSourceClientServerDatabase);
-            sText = DataMethods.gsGetDBValue(oClientInfo, "NewsletterText", "tdNewsletterEmissions", "EmissionID=" + lEmissionID, "", wfEnumDataSources.wfSourceClientServerDatabase);
+            sEMailSender = DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdNewsletterJournal", sWhere, "", wfEnumDataSources.wfDataSourceData);
+            sText = DataMethods.gsGetDBValue(oClientInfo, "NewsletterText", "tdNewsletterEmissions", "EmissionID=" + lEmissionID, "", wfEnumDataSources.wfDataSourceData);
 
             oDynamicObject.set_Prop("AddressID", lAddressID);
             oDynamicObject.set_Prop("ContactID", lContactID);
@@ -166,7 +166,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // If this e-mail address was already sent successfully in this emission (SendState=1),
             // the row is marked 5 and nothing is sent. This avoids duplicate mails when several
             // address/contact pairs share one address.
-            if (DataMethods.gbDBExists(oClientInfo, "EmissionID", "tdNewsletterJournal", "EmissionID=" + lEmissionID + " AND SendState=1 AND EMail=" + DataTools.gsStr2Sql(sEMailSender), wfEnumDataSources.wfSourceClientServerDatabase))
+            if (DataMethods.gbDBExists(oClientInfo, "EmissionID", "tdNewsletterJournal", "EmissionID=" + lEmissionID + " AND SendState=1 AND EMail=" + DataTools.gsStr2Sql(sEMailSender), wfEnumDataSources.wfDataSourceData))
             {
                 DataMethods2.glDBUpdate(oClientInfo, "tdNewsletterJournal", "SendState=5", sWhere);
                 return true;
@@ -208,7 +208,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                         return false;
                     }
 
-                    sCouponNumber = DataMethods.gsGetDBValue(oClientInfo, "CouponNumber", "tdCouponNumbers", "NumberID=" + lNumberID, "", wfEnumDataSources.wfSourceClientServerDatabase);
+                    sCouponNumber = DataMethods.gsGetDBValue(oClientInfo, "CouponNumber", "tdCouponNumbers", "NumberID=" + lNumberID, "", wfEnumDataSources.wfDataSourceData);
                     sText = StringFunctions.Replace(sText, sCouponPH, sCouponNumber, false);
                     // Records who received the number, so the issued coupon can be traced back to
                     // the address and contact.
@@ -217,7 +217,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             }
 
             // Bei E-Mail-Versand Verzögerung einbauen
-            lMailDelay = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID = 'ALL' AND PropertyName = 'MassMailDelay'", 0, wfEnumDataSources.wfSourceClientServerDatabase);
+            lMailDelay = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID = 'ALL' AND PropertyName = 'MassMailDelay'", 0, wfEnumDataSources.wfDataSourceData);
 
             // MassMailDelay is in milliseconds and is applied per item. For example, 500 ms across
             // 1,000 items adds about 8 minutes.

@@ -142,10 +142,10 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             }
 
             // Ist die Absenderadresse hinterlegt?
-            string sMailFolderType = DataMethods.gsGetDBValue(oClientInfo, "MailFolderTypeName", "tsMailFolderTypes", "Outgoing=-1", "", wfEnumDataSources.wfSourceClientServerCache);
+            string sMailFolderType = DataMethods.gsGetDBValue(oClientInfo, "MailFolderTypeName", "tsMailFolderTypes", "Outgoing=-1", "", wfEnumDataSources.wfDataSourceData);
             // The sender must match the EMail property of a mail folder of the outgoing type.
             // Without such a folder the process stops before anything is written.
-            int lMailFolderID = DataMethods.glGetDBValue(oClientInfo, "tdMailFolders.MailFolderID", "tdMailFolders inner join tdMailFolderProperties on tdMailFolders.MailFolderID = tdMailFolderProperties.MailFolderID", "PropertyName='EMail'  AND PropertyValue=" + DataTools.gsStr2Sql(sEMailFrom) + " AND tdMailFolders.MailFolderType=" + DataTools.gsStr2Sql(sMailFolderType), 0, wfEnumDataSources.wfSourceClientServerDatabase);
+            int lMailFolderID = DataMethods.glGetDBValue(oClientInfo, "tdMailFolders.MailFolderID", "tdMailFolders inner join tdMailFolderProperties on tdMailFolders.MailFolderID = tdMailFolderProperties.MailFolderID", "PropertyName='EMail'  AND PropertyValue=" + DataTools.gsStr2Sql(sEMailFrom) + " AND tdMailFolders.MailFolderType=" + DataTools.gsStr2Sql(sMailFolderType), 0, wfEnumDataSources.wfDataSourceData);
 
             if (lMailFolderID == 0)
             {
@@ -209,9 +209,9 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // The contact's language takes precedence. Items with ContactID 0 use the address's
             // language, and if that is empty the system's InternalLanguage is used.
             if (lContactID > 0)
-                sActivityLanguage = DataMethods.gsGetDBValue(oClientInfo, "Language", "tdContacts", "ContactID=" + lContactID, "", wfEnumDataSources.wfSourceClientServerDatabase);
+                sActivityLanguage = DataMethods.gsGetDBValue(oClientInfo, "Language", "tdContacts", "ContactID=" + lContactID, "", wfEnumDataSources.wfDataSourceData);
             else
-                sActivityLanguage = DataMethods.gsGetDBValue(oClientInfo, "Language", "tdAddresses", "AddressID=" + lAddressID, "", wfEnumDataSources.wfSourceClientServerDatabase);
+                sActivityLanguage = DataMethods.gsGetDBValue(oClientInfo, "Language", "tdAddresses", "AddressID=" + lAddressID, "", wfEnumDataSources.wfDataSourceData);
 
             if (sActivityLanguage.bIsNullOrEmpty()) sActivityLanguage = GeneralProperties.gsGetGeneralProperty(oClientInfo, "InternalLanguage", null, 0, 0);
 
@@ -258,7 +258,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                 foreach (XmlNode LanguageNode in oNode.selectNodes("DocumentID"))
                 {
                     // Sprache des Dokumentes prürfen
-                    rsDocument = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDocuments", "DocumentID=" + DataTypeFunctions.glCInt(LanguageNode.text), "", "", wfEnumDataSources.wfSourceClientServerDatabase);
+                    rsDocument = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDocuments", "DocumentID=" + DataTypeFunctions.glCInt(LanguageNode.text), "", "", wfEnumDataSources.wfDataSourceData);
 
                     if (!rsDocument.EOF)
                     {
@@ -336,14 +336,14 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                         return false;
                     }
 
-                    sCouponNumber = DataMethods.gsGetDBValue(oClientInfo, "CouponNumber", "tdCouponNumbers", "NumberID=" + lNumberID, "", wfEnumDataSources.wfSourceClientServerDatabase);
+                    sCouponNumber = DataMethods.gsGetDBValue(oClientInfo, "CouponNumber", "tdCouponNumbers", "NumberID=" + lNumberID, "", wfEnumDataSources.wfDataSourceData);
                     sEMailText = StringFunctions.Replace(sEMailText, sCouponPH, sCouponNumber, false);
                     DataMethods2.glDBUpdate(oClientInfo, "tdCouponNumbers", "SendAddressID=" + lAddressID + ", SendContactID=" + lContactID, "NumberID=" + lNumberID);
                 }
             }
 
             // Bei E-Mail Versand Verzögerung einbauen
-            int lMailDelay = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID = 'ALL' AND PropertyName = 'MassMailDelay'", 0, wfEnumDataSources.wfSourceClientServerDatabase);
+            int lMailDelay = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID = 'ALL' AND PropertyName = 'MassMailDelay'", 0, wfEnumDataSources.wfDataSourceData);
 
             // MassMailDelay is applied before each send, in milliseconds.
             if (lMailDelay > 0) System.Threading.Thread.Sleep(lMailDelay);
@@ -363,14 +363,14 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             if (lContactID != 0)
             {
-                sEMailAddress = DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdContacts", "ContactID = " + lContactID, "", wfEnumDataSources.wfSourceClientServerDatabase);
+                sEMailAddress = DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdContacts", "ContactID = " + lContactID, "", wfEnumDataSources.wfDataSourceData);
 
                 if (sEMailAddress.bIsNotNullOrEmpty() && BasicFunctions.gbCheckEmailAdress(sEMailAddress)) return true;
             }
 
             if (lAddressID != 0)
             {
-                sEMailAddress = DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdAddresses", "AddressID = " + lAddressID, "", wfEnumDataSources.wfSourceClientServerDatabase);
+                sEMailAddress = DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdAddresses", "AddressID = " + lAddressID, "", wfEnumDataSources.wfDataSourceData);
                 if (sEMailAddress.bIsNotNullOrEmpty() && BasicFunctions.gbCheckEmailAdress(sEMailAddress)) return true;
             }
 

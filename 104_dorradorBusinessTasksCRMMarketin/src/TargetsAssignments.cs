@@ -50,13 +50,13 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			// Mandatory groups are read first because of the DESC sort. This lets the first
 			// mandatory group clear the rows of the other groups and switch later groups to
 			// update-only mode.
-			rsFilter = DataMethods.grsGetDBRecordset(oClientInfo,"DynamicGroupName,IsMandatory","tdMarketingTargetGroupsDynamic","TargetGroupID="+lTargetID.ToString(),"","IsMandatory DESC" , PublicEnums.wfEnumDataSources.wfSourceDB);
+			rsFilter = DataMethods.grsGetDBRecordset(oClientInfo,"DynamicGroupName,IsMandatory","tdMarketingTargetGroupsDynamic","TargetGroupID="+lTargetID.ToString(),"","IsMandatory DESC" , PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			while(!rsFilter.EOF)
 			{
 			// The definition is read from the file source rather than the database, so the
 			// component and task name come from the installed configuration.
-			rsDef = DataMethods.grsGetDBRecordset(oClientInfo,"BusinessComponent,BusinessTaskFullName","tsDynamicTargetGroups","DynamicGroupName = "+DataTools.gsStr2Sql(rsFilter["DynamicGroupName"].sValue), "","",PublicEnums.wfEnumDataSources.wfSourceFile);
+			rsDef = DataMethods.grsGetDBRecordset(oClientInfo,"BusinessComponent,BusinessTaskFullName","tsDynamicTargetGroups","DynamicGroupName = "+DataTools.gsStr2Sql(rsFilter["DynamicGroupName"].sValue), "","",PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			
 				if (!rsDef.EOF)
@@ -160,7 +160,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			string sInsert;
 			
 			sClause="TargetGroupID="+lTargetGroupID.ToString()+" AND AddressID="+lAddressID.ToString();
-			if (DataMethods.gbDBExists(oClientInfo,"AddressID","tdMarketingTargetGroupFilter", sClause ,PublicEnums.wfEnumDataSources.wfSourceDB))
+			if (DataMethods.gbDBExists(oClientInfo,"AddressID","tdMarketingTargetGroupFilter", sClause ,PublicEnums.wfEnumDataSources.wfDataSourceData))
 			{
                 // An empty group name updates only the AdditionalAddress flag and leaves
                 // DynamicGroupName as it is.
@@ -184,7 +184,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
     			// glCInt, so true/false are stored as that function's integer form; the clause
     			// builders below test for -1 and 0.
     			sInsert =  StringFunctions.Replace(sInsert,"$4$",DataTools.gsStr2Sql(sDynamicTargetGroup));
-    			DataMethods2.glDBExecute(oClientInfo,sInsert,PublicEnums.wfEnumDataSources.wfSourceDB, true);
+    			DataMethods2.glDBExecute(oClientInfo,sInsert,PublicEnums.wfEnumDataSources.wfDataSourceData, true);
 			}
 			 
 			return true;
@@ -514,11 +514,11 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 				
 			int iCM;	
 			
-			iCM = DataMethods.glGetDBValue(oClientInfo,"ContactMethod","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),0,PublicEnums.wfEnumDataSources.wfSourceDB);
+			iCM = DataMethods.glGetDBValue(oClientInfo,"ContactMethod","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),0,PublicEnums.wfEnumDataSources.wfDataSourceData);
 			int iCO;	
-			iCO = DataMethods.glGetDBValue(oClientInfo,"OnlyContacts","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),0,PublicEnums.wfEnumDataSources.wfSourceDB);
+			iCO = DataMethods.glGetDBValue(oClientInfo,"OnlyContacts","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),0,PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
-			sContactClause = DataMethods.gsGetDBValue(oClientInfo,"AddressAttributesClause","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),"",PublicEnums.wfEnumDataSources.wfSourceDB);
+			sContactClause = DataMethods.gsGetDBValue(oClientInfo,"AddressAttributesClause","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),"",PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (sContactClause.bIsNotNullOrEmpty())
 			{
 					
@@ -539,10 +539,10 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			
 			int iCRMEventID;
 			int iCRMEvntType;
-			iCRMEventID  = DataMethods.glGetDBValue(oClientInfo,"CRMEventID","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),0,PublicEnums.wfEnumDataSources.wfSourceDB);
+			iCRMEventID  = DataMethods.glGetDBValue(oClientInfo,"CRMEventID","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),0,PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (iCRMEventID != 0)
 			{
-				iCRMEvntType = DataMethods.glGetDBValue(oClientInfo,"CRMEventType","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),0,PublicEnums.wfEnumDataSources.wfSourceDB);
+				iCRMEvntType = DataMethods.glGetDBValue(oClientInfo,"CRMEventType","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),0,PublicEnums.wfEnumDataSources.wfDataSourceData);
 				sContactClause = "EXISTS(SELECT * FROM tdCRMEventParticipants WHERE tdCRMEventParticipants.CRMAddressID=tdAddresses.AddressID "
 					+ "  AND tdCRMEventParticipants.CRMEventID=" + iCRMEventID.ToString();
 				
@@ -580,7 +580,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			}
 			
 	
-			bool bDynamicFileted = DataMethods.gbDBExists(oClientInfo, "DynamicGroupName","tdMarketingTargetGroupsDynamic", "TargetGroupID="+lTargetID.ToString(),PublicEnums.wfEnumDataSources.wfSourceDB);
+			bool bDynamicFileted = DataMethods.gbDBExists(oClientInfo, "DynamicGroupName","tdMarketingTargetGroupsDynamic", "TargetGroupID="+lTargetID.ToString(),PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 		    // A non-short-circuit &, so both operands are evaluated. The dynamic rows are matched
 		    // first and recalculated only afterwards, so this query reads the freshly rebuilt
@@ -591,13 +591,13 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 				sClause = msClause(sClause,"(tdAddresses.AddressID IN (SELECT AddressID FROM tdMarketingTargetGroupFilter  WHERE TargetGroupID = " + lTargetID.ToString() +
 					"   AND DynamicGroupName IS NOT NULL   AND AdditionalAddress=-1))",0);
 			
-				if (DataMethods.gbGetDBValue(oClientInfo, "AutoRecalcDynamic", "tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),false,PublicEnums.wfEnumDataSources.wfSourceDB)) 
+				if (DataMethods.gbGetDBValue(oClientInfo, "AutoRecalcDynamic", "tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),false,PublicEnums.wfEnumDataSources.wfDataSourceData)) 
 					gbRunDynamicTargetGroups(oClientInfo, lTargetID);
 				
 			}
 
 			if (DataMethods.gbDBExists(oClientInfo, "AddressID", "tdMarketingTargetGroupFilter"
-				,"TargetGroupID="+lTargetID.ToString()+" AND DynamicGroupName IS NULL AND AdditionalAddress=-1",PublicEnums.wfEnumDataSources.wfSourceDB))
+				,"TargetGroupID="+lTargetID.ToString()+" AND DynamicGroupName IS NULL AND AdditionalAddress=-1",PublicEnums.wfEnumDataSources.wfDataSourceData))
 			{		  
 
 				// Manually added addresses (flag -1, no group name) are always ORed in, whatever
@@ -728,10 +728,10 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			
 			gsContactClause  = DataTools.gsClauseAnd(gsContactClause, sFilterClause);
 			
-			sCond = DataMethods.gsGetDBValue(oClientInfo,"ContactAttributesClause","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),"",PublicEnums.wfEnumDataSources.wfSourceDB);
+			sCond = DataMethods.gsGetDBValue(oClientInfo,"ContactAttributesClause","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),"",PublicEnums.wfEnumDataSources.wfDataSourceData);
 			gsContactClause = DataTools.gsClauseAnd(gsContactClause, sCond);
 			
-			sCond = DataMethods.gsGetDBValue(oClientInfo,"ContactFilterClause","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),"",PublicEnums.wfEnumDataSources.wfSourceDB);
+			sCond = DataMethods.gsGetDBValue(oClientInfo,"ContactFilterClause","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),"",PublicEnums.wfEnumDataSources.wfDataSourceData);
 			gsContactClause = DataTools.gsClauseAnd(gsContactClause, sCond);
 							
 			sCond = EntityPermissions.gsGetEntityPermissionClause(oClientInfo,"Contacts");
@@ -743,12 +743,12 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			
 			int lCRMEventID;
 			
-			lCRMEventID  = DataMethods.glGetDBValue(oClientInfo,"CRMEventID","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),0,PublicEnums.wfEnumDataSources.wfSourceDB);
+			lCRMEventID  = DataMethods.glGetDBValue(oClientInfo,"CRMEventID","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),0,PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lCRMEventID != 0)
 			{
 				int lCRMEventType;
 				
-				lCRMEventType = DataMethods.glGetDBValue(oClientInfo,"CRMEventType","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),0,PublicEnums.wfEnumDataSources.wfSourceDB);
+				lCRMEventType = DataMethods.glGetDBValue(oClientInfo,"CRMEventType","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),0,PublicEnums.wfEnumDataSources.wfDataSourceData);
 				sCond = "EXISTS(SELECT * FROM tdCRMEventParticipants WHERE tdCRMEventParticipants.CRMAddressID=tdAddresses.AddressID "
 					+ "  AND tdCRMEventParticipants.CRMContactID=tdContacts.ContactID "  
 					+ "  AND tdCRMEventParticipants.CRMEventID=" + lCRMEventID.ToString();
@@ -766,7 +766,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			if (lContactMethod == 1 || lContactMethod == 2) gsContactClause = DataTools.gsClauseAnd(gsContactClause, "tdContacts.MainContact=-1");
 			else if (lContactMethod == 3 || lContactMethod == 4)
 			{
-				sGrps = DataMethods.gsGetDBValue(oClientInfo,"ContactGroups","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),"",PublicEnums.wfEnumDataSources.wfSourceDB);
+				sGrps = DataMethods.gsGetDBValue(oClientInfo,"ContactGroups","tdMarketingTargetGroups","TargetGroupID="+lTargetID.ToString(),"",PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (sGrps.bIsNotNullOrEmpty()) 
 				{
 					sGrps = DataTools.gsSeparetedStringToSQL(sGrps,";");

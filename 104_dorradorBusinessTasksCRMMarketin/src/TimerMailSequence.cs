@@ -58,7 +58,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                                                                + DataTools.gsDateTime2Sql(DateTime.Now)
                                                          , ""
                                                          , ""
-                                                         , PublicEnums.wfEnumDataSources.tSystem);
+                                                         , PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Only the first due row is handled; further due sequences wait for later timer runs.
             if (!rs.EOF)
@@ -89,7 +89,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                                                                 , "tdMailDefaultProperties"
                                                                 , "UserID = 'ALL' AND PropertyName = 'MailSequenceProcess'"
                                                                 , 100
-                                                                , PublicEnums.wfEnumDataSources.tSystem);
+                                                                , PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // A stored value of 0 would select TOP 0 and never send, so it falls back to
                     // 100.
                     if (lNextSendCount == 0)
@@ -149,7 +149,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
                           , ""
                           , ""
-                          , PublicEnums.wfEnumDataSources.tSystem);
+                          , PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         // When mails were found, NextCheckDate stays unchanged so the next run
                         // sends the next batch.

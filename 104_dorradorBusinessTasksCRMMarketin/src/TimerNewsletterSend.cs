@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                                                                             , pQueryParams
                                                                             , ""
                                                                             , "EMail"
-                                                                            , PublicEnums.wfEnumDataSources.tSystem);
+                                                                            , PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // No journal row with state 0 left: the emission is finished and SendCount is the
                 // number of rows in state 1.
                 if (frsJournal.EOF)

@@ -23,7 +23,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // Invalid XML is reported as a system error and the update fails.
             if (!oXmlDoc.loadXML(oUpdate.sXmlNewValues))
             {
-                oClientInfo.oErrors.bAdd(0, oXmlDoc.parseError.reason, "", PublicEnums.wfEnumErrorTypes.tSystem, 0);
+                oClientInfo.oErrors.bAdd(0, oXmlDoc.parseError.reason, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 

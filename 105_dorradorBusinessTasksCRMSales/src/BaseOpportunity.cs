@@ -52,10 +52,10 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			// one.
 			if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOrderOnOpp", false, 0, 0))
 			{
-				int num3 = DataMethods.glGetDBValue(oClientInfo, "Completed", "tdSalesOpportunities", "OpportunityID=" + num, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+				int num3 = DataMethods.glGetDBValue(oClientInfo, "Completed", "tdSalesOpportunities", "OpportunityID=" + num, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (num3 != 0)
 				{
-					int num4 = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOpportunities", "OpportunityID=" + num, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+					int num4 = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOpportunities", "OpportunityID=" + num, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (num4 != 0)
 					{
 						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderCompleted=-1", "OrderID=" + num4);

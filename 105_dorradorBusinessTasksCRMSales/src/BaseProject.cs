@@ -22,19 +22,19 @@ namespace dorrador.BusinessTasks.CRM.Sales
 				// manually edited project attributes alone.
 				if (num2 != num)
 				{
-					int num3 = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + num2, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+					int num3 = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + num2, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (num3 != 0)
 					{
-						Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributes", "AttributeName IN (SELECT at1.AttributeName FROM tdAttributeTargets at1 INNER JOIN tdAttributeTargets at2 ON at1.AttributeName=at2.AttributeName AND at1.AttributeEntity=1000 AND at2.AttributeEntity=6100)", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+						Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributes", "AttributeName IN (SELECT at1.AttributeName FROM tdAttributeTargets at1 INNER JOIN tdAttributeTargets at2 ON at1.AttributeName=at2.AttributeName AND at1.AttributeEntity=1000 AND at2.AttributeEntity=6100)", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						while (!recordset.EOF)
 						{
-							string text = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + recordset.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=1000 AND RecordID=" + num3, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+							string text = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + recordset.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=1000 AND RecordID=" + num3, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 							// The project's attribute row is created only when there is a value to
 							// write; the update below then writes the value, or an empty one that
 							// clears the attribute.
 							if (!string.IsNullOrEmpty(text))
 							{
-								if (!DataMethods.gbDBExists(oClientInfo, "*", "tdAttributeValues", "EntityID=6100 AND RecordID=" + lProjectID, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault))
+								if (!DataMethods.gbDBExists(oClientInfo, "*", "tdAttributeValues", "EntityID=6100 AND RecordID=" + lProjectID, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
 								{
 									dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAttributeValues(EntityID,RecordID)" + "VALUES(6100," + lProjectID + ")");
 								}
@@ -59,13 +59,13 @@ namespace dorrador.BusinessTasks.CRM.Sales
 				int num = DataTypeFunctions.glCInt(oUpdate.sCopySourceID);
 				if (num != 0)
 				{
-					Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributes", "AttributeName IN (SELECT AttributeName FROM tdAttributeTargets WHERE AttributeEntity=6100)", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+					Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributes", "AttributeName IN (SELECT AttributeName FROM tdAttributeTargets WHERE AttributeEntity=6100)", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					while (!recordset.EOF)
 					{
-						string text = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + recordset.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=6100 AND RecordID=" + num, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+						string text = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + recordset.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=6100 AND RecordID=" + num, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						if (!string.IsNullOrEmpty(text))
 						{
-							if (!DataMethods.gbDBExists(oClientInfo, "*", "tdAttributeValues", "EntityID=6100 AND RecordID=" + lProjectID, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault))
+							if (!DataMethods.gbDBExists(oClientInfo, "*", "tdAttributeValues", "EntityID=6100 AND RecordID=" + lProjectID, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
 							{
 								dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAttributeValues(EntityID,RecordID)" + "VALUES(6100," + lProjectID + ")");
 							}
@@ -88,7 +88,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
 				int num = DataTypeFunctions.glCInt(oUpdate.sCopySourceID);
 				if (num != 0)
 				{
-					Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProjectOrderPos", "ProjectID= " + num, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+					Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProjectOrderPos", "ProjectID= " + num, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					while (!recordset.EOF)
 					{
 						DynamicObject dynamicObject = new DynamicObject();
@@ -125,7 +125,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			this.mHandleProjectAttributes(oClientInfo, oUpdate, num2);
 			this.mCopyProjectAttributes(oClientInfo, oUpdate, num2);
 			this.mCopyProjectOrderPos(oClientInfo, oUpdate, num2);
-			bool isCompleted = DataMethods.gbGetDBValue(oClientInfo, "IsCompleted", "tdProjects", "ProjectID=" + num2, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+			bool isCompleted = DataMethods.gbGetDBValue(oClientInfo, "IsCompleted", "tdProjects", "ProjectID=" + num2, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (!isCompleted)
 			{
 				return true;
@@ -164,7 +164,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
 				num3 = GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOppOnOrder", null, 0, 0);
 				// Only offer types that are neither state output nor planning operations are
 				// marked completed.
-				FastRecordset fastRecordset = DataMethods.gfrsGetFastRecordset(oClientInfo, "so.OrderID", "tdSalesOrders so  INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType", "so.ProjectID=" + num2 + " AND sot.IsOffer=-1 AND " + "sot.StateOutput=0 AND sot.PlanningOperation=0", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+				FastRecordset fastRecordset = DataMethods.gfrsGetFastRecordset(oClientInfo, "so.OrderID", "tdSalesOrders so  INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType", "so.ProjectID=" + num2 + " AND sot.IsOffer=-1 AND " + "sot.StateOutput=0 AND sot.PlanningOperation=0", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				while (!fastRecordset.EOF)
 				{
 					dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderCompleted=-1", "OrderID=" + fastRecordset[0].lValue);

@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
 		{
 			string text;
 			string database = oClientInfo.oClientProperties.get_sCurrentDatabase(true);
-			text = DataMethods.gsGetDBValue(oClientInfo, "LetterPath", "tdStandardLetters", "LetterID=" + lDefaultDocID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+			text = DataMethods.gsGetDBValue(oClientInfo, "LetterPath", "tdStandardLetters", "LetterID=" + lDefaultDocID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(text))
 			{
 				return 0;
@@ -41,7 +41,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			text2 = PlaceHolders.gsReplacePlaceholders(oClientInfo, lAddressID, lContactPartnerID, text2, true, sEntityName, lRecordID);
 			wordDocument.bSetText(text2);
 			// The title is "<letter description> - <address matchcode>", cut to 100 characters.
-			string text3 = DataMethods.gsGetDBValue(oClientInfo, "LetterDesc", "tdStandardLetters", "LetterID=" + lDefaultDocID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault) + " - " + DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdAddresses", "AddressID=" + lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+			string text3 = DataMethods.gsGetDBValue(oClientInfo, "LetterDesc", "tdStandardLetters", "LetterID=" + lDefaultDocID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) + " - " + DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdAddresses", "AddressID=" + lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			text3 = dorrador.Sys.Data.Extensions.gsLeft(text3, 100);
 			int result = wordDocument.lSaveToDocument(0, true, text3);
 			return result;

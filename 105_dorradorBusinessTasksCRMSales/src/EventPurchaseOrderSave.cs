@@ -28,7 +28,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			string where = "AddressID=" + purchaseOrder.oMember.get_lProp("AddressID", 0) + " AND ReferenceType='PurchaseOrders' AND ReferenceID=" + num2;
 			// The lowest matching contact ID is reused, so re-saving an order updates the same
 			// entry instead of adding duplicates.
-			int num3 = DataMethods.glGetDBValue(oClientInfo, "MIN(ContactID)", "tdSalesContacts", where, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+			int num3 = DataMethods.glGetDBValue(oClientInfo, "MIN(ContactID)", "tdSalesContacts", where, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			SalesContact salesContact;
 			if (num3 != 0)
 			{

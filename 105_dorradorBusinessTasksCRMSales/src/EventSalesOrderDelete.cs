@@ -23,11 +23,11 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			}
 			// Only order types flagged as offers are handled; other orders keep their
 			// opportunities.
-			if (!DataMethods.gbGetDBValue(oClientInfo, "IsOffer", "tdSalesOrderTypes", "OrderType=" + salesOrder.oMember.get_lProp("OrderType", 0), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault))
+			if (!DataMethods.gbGetDBValue(oClientInfo, "IsOffer", "tdSalesOrderTypes", "OrderType=" + salesOrder.oMember.get_lProp("OrderType", 0), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
 			{
 				return;
 			}
-			Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "OpportunityID", "tdSalesOpportunities", "OrderID=" + salesOrder.lOrderID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+			Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "OpportunityID", "tdSalesOpportunities", "OrderID=" + salesOrder.lOrderID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!recordset.EOF)
 			{
 				string text = "";

@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			int num2 = salesOrder.lOrderID;
 			string where = "AddressID=" + salesOrder.oMember.get_lProp("AddressID", 0) + " AND ReferenceType='SalesOrders' AND ReferenceID=" + num2;
 			// The lowest matching contact ID is reused, so repeated saves update one entry.
-			int num3 = DataMethods.glGetDBValue(oClientInfo, "MIN(ContactID)", "tdSalesContacts", where, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.dsDefault);
+			int num3 = DataMethods.glGetDBValue(oClientInfo, "MIN(ContactID)", "tdSalesContacts", where, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			SalesContact salesContact;
 			if (num3 != 0)
 			{

@@ -16,7 +16,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
             Recordset oContact = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesContacts", "ContactID=" + lSalesContactID);
             if (oContact.EOF)
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kontakt konnte nicht geöffnet werden"), "", PublicEnums.wfEnumErrorTypes.erMessage);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kontakt konnte nicht geöffnet werden"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return 0;
             }
             
@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
             int lDefaultRating = DataMethods.glGetDBValue(oClientInfo, "RatingID", "tdSalesOpportunityRatings", "1=1 ORDER BY RatingID DESC");
             if (lDefaultRating == 0)
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Bitte legen Sie zunächst eine Chancenbewertung an!"), "", PublicEnums.wfEnumErrorTypes.erMessage);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Bitte legen Sie zunächst eine Chancenbewertung an!"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return 0;
             }
             

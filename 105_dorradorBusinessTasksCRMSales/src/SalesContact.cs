@@ -64,7 +64,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
                 if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo,"SalesContact","Load",Convert.ToString(lSalesContactID),this,ref sResult))
                 {
 
-                    oClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.erMessage);
+                    oClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -80,7 +80,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
 
                 if (!SysEvents.gbRaiseAfterEventObject(oClientInfo,"SalesContact","Load",Convert.ToString(lSalesContactID),this,ref sResult))
                 {
-                    oClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.erMessage);
+                    oClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -164,7 +164,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
             // Works on moClientInfo, so gbNew, gbLoad or glSave must have run first.
             if (!SysEvents.gbRaiseBeforeEventObject(moClientInfo,"SalesContact","Delete",DataTypeFunctions.gsCStr(lSalesContactID),this,ref sResult))
             {
-                moClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.erMessage);
+                moClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
 
@@ -174,13 +174,13 @@ namespace dorrador.BusinessTasks.CRM.Sales
                 DataMethods2.glDBDelete(moClientInfo, "tdSalesContacts", "ContactID=" + this.lSalesContactID);
             else
             {
-                moClientInfo.oErrors.bAdd(0, "Sie haben keine Berechtigung!", "", PublicEnums.wfEnumErrorTypes.erMessage);
+                moClientInfo.oErrors.bAdd(0, "Sie haben keine Berechtigung!", "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
                
             if (!SysEvents.gbRaiseAfterEventObject(moClientInfo, "SalesContact", "Delete", DataTypeFunctions.gsCStr(lSalesContactID), this, ref sResult))
             {
-                moClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.erMessage);
+                moClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
            
@@ -232,7 +232,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
             // already written.
             if (!SysEvents.gbRaiseAfterEventObject(moClientInfo, "SalesContact", "Save", DataTypeFunctions.gsCStr(lSalesContactID), this, ref sResult))
             {
-                moClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.erMessage);
+                moClientInfo.oErrors.bAdd(0, sResult, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return 0;
             }
             return lSalesContactID;

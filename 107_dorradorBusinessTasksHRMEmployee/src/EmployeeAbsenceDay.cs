@@ -128,7 +128,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences {
                         "IsDay=-1 AND IsDate=@IsDate AND TimeModelID=" + lLeastTimeModelMember.ToString(),
                         new QueryParams("IsDate", mDay.Date),
                         "",
-                        PublicEnums.wfEnumDataSources.enDomain);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 //if no highday for current date was found, then check if usual worktime is enabled for this day of week, if not use it as highday
                 if (string.IsNullOrEmpty(sHighDay)) {
@@ -141,7 +141,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences {
                     oParams.AddParamInt("TimeModel", lLeastTimeModelMember);
                     // A weekday with no available entry in the time model is treated as a
                     // non-working special day.
-                    if (!DataMethods.gbDBExistsPQ(moClientInfo, "1", "tdTimeModelEntries", "TimeModelID=@TimeModel AND IsDay=@IsDay AND Available=-1", oParams, PublicEnums.wfEnumDataSources.enDomain)) {
+                    if (!DataMethods.gbDBExistsPQ(moClientInfo, "1", "tdTimeModelEntries", "TimeModelID=@TimeModel AND IsDay=@IsDay AND Available=-1", oParams, PublicEnums.wfEnumDataSources.wfDataSourceData)) {
                         sHighDay = "Sondertag";
                     }
                 }
@@ -164,11 +164,11 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences {
                 if (DataMethods.gbDBExistsPQ(
                             moClientInfo, "1",
                             "tdAbsenteeismSpecialDays", sWhereClause, objParams,
-                            PublicEnums.wfEnumDataSources.enDomain)) {
+                            PublicEnums.wfEnumDataSources.wfDataSourceData)) {
                     sHighDay = DataMethods.gsGetDBValuePQ(
                                         moClientInfo, "Description",
                                         "tdAbsenteeismSpecialDays", sWhereClause, objParams, "",
-                                        PublicEnums.wfEnumDataSources.enDomain);
+                                        PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // A matching row with an empty description still marks the day as special.
                     if (string.IsNullOrEmpty(sHighDay))
                         sHighDay = "Sondertag";
@@ -177,7 +177,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences {
                     _isHalfSpecialDay = DataMethods.gbGetDBValuePQ(
                                         moClientInfo, "HalfDay",
                                         "tdAbsenteeismSpecialDays", sWhereClause, objParams, false,
-                                        PublicEnums.wfEnumDataSources.enDomain);
+                                        PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
             }
 

@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             if (lAbsenteeismTypeID == 0) return false;
             bSubst = DataMethods.gbGetDBValuePQ(oClientInfo, "SubstractFromTotal", "tdAbsenteeismTypes",
                                                 "AbsenteeismTypeID=@AbsenteeismTypeID", new QueryParams("AbsenteeismTypeID", lAbsenteeismTypeID),
-                                                false, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                                                false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             return bSubst;
         }
 
@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             if (lAbsenteeismTypeID == 0) return 0;
             lSubst = DataMethods.glGetDBValuePQ(oClientInfo, "SubstractFromTotal", "tdAbsenteeismTypes",
                                                 "AbsenteeismTypeID=@AbsenteeismTypeID", new QueryParams("AbsenteeismTypeID", lAbsenteeismTypeID),
-                                                0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                                                0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             return lSubst;
         }
 
@@ -90,7 +90,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             if (lAbsenteeismTypeID == 0) return false;
             bRes = DataMethods.gbGetDBValuePQ(oClientInfo, "IsSpecialLeave", "tdAbsenteeismTypes",
                                              "AbsenteeismTypeID=@AbsenteeismTypeID", new QueryParams("AbsenteeismTypeID", lAbsenteeismTypeID),
-                                             false, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                                             false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             return bRes;
         }
 
@@ -100,7 +100,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             if (lAbsenteeismTypeID == 0) return false;
             bIsAbsRep = DataMethods.gbGetDBValuePQ(oClientInfo, "IsAbsenceReplacementRequired", "tdAbsenteeismTypes",
                                              "AbsenteeismTypeID=@AbsenteeismTypeID", new QueryParams("AbsenteeismTypeID", lAbsenteeismTypeID),
-                                             false, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                                             false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             return bIsAbsRep;
         }
         
@@ -121,18 +121,18 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             lRequestingEmpID = DataMethods.glGetDBValuePQ(oClientInfo, "EmployeeID", "tdEmployeeLeaveRequests",
                 "EmployeeLeaveRequestsID=@EmployeeLeaveRequestID",
                 new QueryParams("EmployeeLeaveRequestID", lEmployeeLeaveRequestsID), 0,
-                PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
             string sUserAccount;
             string sUserName;
 
             // Uses the address Matchcode and falls back to Name1 when Matchcode is NULL.
             sUserName = DataMethods.gsGetDBValuePQ(oClientInfo, "COALESCE(tdAddresses.Matchcode,tdAddresses.Name1)", "tdEmployees Join tdAddresses On tdAddresses.AddressID = tdEmployees.AddressID",
                 "EmployeeID=@EmployeeID", new QueryParams("EmployeeID", lRequestingEmpID), "",
-                PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sUserAccount = DataMethods.gsGetDBValuePQ(oClientInfo, "UserAccount", "tdEmployees",
                 "EmployeeID=@EmployeeID", new QueryParams("EmployeeID", lEmployeeID), "",
-                PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             var oTask = new BusinessTasks.Base.General.Task();
             oTask.gbNew(oClientInfo);
@@ -190,24 +190,24 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             lRequestingEmpID = DataMethods.glGetDBValuePQ(oClientInfo, "EmployeeID", "tdEmployeeLeaveRequests",
                 "EmployeeLeaveRequestsID=@EmployeeLeaveRequestID",
                 new QueryParams("EmployeeLeaveRequestID", lEmployeeLeaveRequestsID), 0,
-                PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
             string sUserName;
             sUserName = DataMethods.gsGetDBValuePQ(oClientInfo, "COALESCE(tdAddresses.Matchcode,tdAddresses.Name1)", "tdEmployees Join tdAddresses On tdAddresses.AddressID = tdEmployees.AddressID",
                 "EmployeeID=@EmployeeID", new QueryParams("EmployeeID", lRequestingEmpID), "",
-                PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lResourceID == 0)
             {
                 sUser = DataMethods.gsGetDBValuePQ(oClientInfo, "UserAccount", "tdEmployees",
                 "EmployeeID=@EmployeeID", new QueryParams("EmployeeID", lEmployeeID), "",
-                PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 lResourceID = DataMethods.glGetDBValuePQ(oClientInfo, "ResourceID", "tdResources", "UserInitials=@UserInitials", new QueryParams("UserInitials", sUser), 0,
-                    PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                    PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             else
                 sUser = DataMethods.gsGetDBValuePQ(oClientInfo, "UserInitials", "tdResources", "ResourceID=@ResourceID", new QueryParams("ResourceID", lResourceID), "",
-                PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             string sTaskDesc = string.Format("{0} {1} ({2}).", sUserName, Dictionary.gsTranslate(oClientInfo, "Abwesenheit"), msGetLeaveRequestStatusDescShort(oClientInfo, lRequestStatus));
             return glCreateAppointment(oClientInfo, sUser, sTaskDesc, dtTaskDate, dtTaskDueDate, lResourceID);            
@@ -230,17 +230,17 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             
             sUserName = DataMethods.gsGetDBValuePQ(oClientInfo, "COALESCE(tdAddresses.Matchcode,tdAddresses.Name1)", "tdEmployees Join tdAddresses On tdAddresses.AddressID = tdEmployees.AddressID",
                 "EmployeeID=@EmployeeID", new QueryParams("EmployeeID", lEmployeeID), "",
-                PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lResourceID == 0)
             {
                 lResourceID = DataMethods.glGetDBValuePQ(oClientInfo, "ResourceID", "tdResources", "UserInitials=@UserInitials", new QueryParams("UserInitials", oClientInfo.oClientProperties.sCurrentUser), 0,
-                    PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                    PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sUser = oClientInfo.oClientProperties.sCurrentUser;
             }
             else
                 sUser = DataMethods.gsGetDBValuePQ(oClientInfo, "UserInitials", "tdResources", "ResourceID=@ResourceID", new QueryParams("ResourceID", lResourceID), "",
-                PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             string sTaskDesc = string.Format("{0} {1} ({2}).", sUserName, Dictionary.gsTranslate(oClientInfo, "Abwesenheit"), msGetLeaveRequestStatusDescShort(oClientInfo, (int)PublicEnums.wfEmployeeLeaveRequestStatus.statusPlanned));
             return glCreateAppointment(oClientInfo, sUser, sTaskDesc, dtTaskDate, dtTaskDueDate, lResourceID);
@@ -258,7 +258,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             // when no employee has that account.
             int lRes = DataMethods.glGetDBValuePQ(oClientInfo, "EmployeeID", "tdEmployees",
                 "UserAccount=@UserAccount", new QueryParams("UserAccount", oClientInfo.oClientProperties.sCurrentUser), 0,
-                PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
             return lRes;
         }
         /// <summary>
@@ -270,9 +270,9 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
         {
             if (lEmployeeID > 0)
             {
-                var lRet = DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources r inner join tdEmployees e on r.EntityID=e.EmployeeID and r.EntityName='Employees'", "e.EmployeeID=" + lEmployeeID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                var lRet = DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources r inner join tdEmployees e on r.EntityID=e.EmployeeID and r.EntityName='Employees'", "e.EmployeeID=" + lEmployeeID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lRet == 0)
-                    lRet = DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources r inner join tdEmployees e on r.resourcetypeid=99 and r.UserInitials=e.UserAccount", "e.EmployeeID=" + lEmployeeID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                    lRet = DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources r inner join tdEmployees e on r.resourcetypeid=99 and r.UserInitials=e.UserAccount", "e.EmployeeID=" + lEmployeeID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 return lRet;
             }
             else
@@ -303,7 +303,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             }
 
             int lResult = DataMethods.glGetDBValuePQ(oClientInfo, "ApprovalEmployeeID", "tdEmployeeLeaveRequests",
-                                                   whereStr, qp, 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                                                   whereStr, qp, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The approver ID read back is never 0 when a row matches, so a positive value means
             // the user may approve.
             return lResult > 0;
@@ -315,20 +315,20 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
         {
             var qp = new QueryParams("EmployeeID", lEmployeeID);
             qp.AddParamInt("CalendarYear", lYear);
-            return DataMethods.gcGetDBValuePQ(oClientInfo, "RemainingVacationDays", "tdEmployeeVacations", "EmployeeID=@EmployeeID AND CalendarYear=@CalendarYear", qp, 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+            return DataMethods.gcGetDBValuePQ(oClientInfo, "RemainingVacationDays", "tdEmployeeVacations", "EmployeeID=@EmployeeID AND CalendarYear=@CalendarYear", qp, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         public static decimal gcGetAnnualVacationEntitlement(ClientInfo oClientInfo, int lEmployeeID, int lYear)
         {
             var qp = new QueryParams("EmployeeID", lEmployeeID);
             qp.AddParamInt("CalendarYear", lYear);
-            return DataMethods.gcGetDBValuePQ(oClientInfo, "AnnualVacationEntitlement", "tdEmployeeVacations", "EmployeeID=@EmployeeID AND CalendarYear=@CalendarYear", qp, 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+            return DataMethods.gcGetDBValuePQ(oClientInfo, "AnnualVacationEntitlement", "tdEmployeeVacations", "EmployeeID=@EmployeeID AND CalendarYear=@CalendarYear", qp, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
         public static decimal gcGetCarryoverVacationDays(ClientInfo oClientInfo, int lEmployeeID, int lYear)
         {
             var qp = new QueryParams("EmployeeID", lEmployeeID);
             qp.AddParamInt("CalendarYear", lYear);
-            return DataMethods.gcGetDBValuePQ(oClientInfo, "CarryoverVacationDays", "tdEmployeeVacations", "EmployeeID=@EmployeeID AND CalendarYear=@CalendarYear", qp, 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+            return DataMethods.gcGetDBValuePQ(oClientInfo, "CarryoverVacationDays", "tdEmployeeVacations", "EmployeeID=@EmployeeID AND CalendarYear=@CalendarYear", qp, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
       
@@ -360,14 +360,14 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             //Die Task vor der NeuErstellung per Freigabe/Ablehnung als erledigt markieren
             lTaskID = DataMethods.glGetDBValuePQ(oClientInfo, "AbsenceRequestTaskID", "tdEmployeeLeaveRequests",
                 "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", lEmployeeLeaveRequestsID), 0,
-                PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lTaskID > 0)
                 DataMethods2.glDBUpdatePQ(oClientInfo, "tsTasks", "TaskDone=-1", "TaskID=@TaskID", new QueryParams("TaskID", lTaskID));
 
             //bereite Task vor 
             sUserAccount = DataMethods.gsGetDBValuePQ(oClientInfo, "UserAccount", "tdEmployees",
                 "EmployeeID=@EmployeeID", new QueryParams("EmployeeID", lEmployeeID), "",
-                PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sAbsDecMessage = msGetLeaveRequestStatusDesc(oClientInfo, lEmployeeLeaveRequestStatus);
             //generiere Nachricht
@@ -450,11 +450,11 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
         /// </summary>
         public static int glGetEmployeeTimeModel(ClientInfo oClientInfo, int lEmployeeID)
         {
-            int lTModelID = DataMethods.glGetDBValue(oClientInfo, "EmployeeTimeModelID", "tdEmployees", "EmployeeID=" + lEmployeeID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+            int lTModelID = DataMethods.glGetDBValue(oClientInfo, "EmployeeTimeModelID", "tdEmployees", "EmployeeID=" + lEmployeeID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if(lTModelID==0)
-                lTModelID = DataMethods.glGetDBValue(oClientInfo, "TimeModelID", "tdResources r inner join tdEmployees e on r.EntityID=e.EmployeeID and r.EntityName='Employees'", "e.EmployeeID=" + lEmployeeID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                lTModelID = DataMethods.glGetDBValue(oClientInfo, "TimeModelID", "tdResources r inner join tdEmployees e on r.EntityID=e.EmployeeID and r.EntityName='Employees'", "e.EmployeeID=" + lEmployeeID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lTModelID == 0)
-                lTModelID = DataMethods.glGetDBValue(oClientInfo, "TimeModelID", "tdResources r inner join tdEmployees e on r.resourcetypeid=99 and r.UserInitials=e.UserAccount", "e.EmployeeID=" + lEmployeeID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                lTModelID = DataMethods.glGetDBValue(oClientInfo, "TimeModelID", "tdResources r inner join tdEmployees e on r.resourcetypeid=99 and r.UserInitials=e.UserAccount", "e.EmployeeID=" + lEmployeeID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             return lTModelID;
         }
 
@@ -647,7 +647,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             if (lCalendarYear > 0)
                 sWhereStr += " AND CalendarYear>=" + lCalendarYear.ToString();
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "EmployeeVacationsID,RemainingVacationDays,CarryoverVacationDays,AnnualVacationEntitlement,VacationDaysTaken", sTable,
-                sWhereStr, "", "CalendarYear", PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                sWhereStr, "", "CalendarYear", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!rs.EOF)
             {
                 decimal cRemainingVacationDays = rs["RemainingVacationDays"].cValue;
@@ -704,13 +704,13 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             // leave it unchanged.
             decimal cAbsenceDayCount = DataMethods.gcGetDBValuePQ(oClientInfo, "-AbsenceDayCount*t.SubstractFromTotal", "tdEmployeeLeaveRequests r inner join tdAbsenteeismTypes t on r.AbsenteeismTypeID=t.AbsenteeismTypeID",
                                                                 "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", lEmployeeLeaveRequestID), 0,
-                                                                PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                                                                PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             QueryParams qp = new QueryParams("EmployeeID", lEmployeeID);
             qp.AddParamInt("CalendarYear", lYear);
             Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "VacationDaysTaken, RemainingVacationDays", "tdEmployeeVacations",
                                                             string.Format("EmployeeID={0} AND CalendarYear={1}", lEmployeeID, lYear), qp, "", "",
-                                                            PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                                                            PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
             //im Falle des Status ABGELEHNT Genehmigter  sollte wieder rückgängig gemacht werden
@@ -750,7 +750,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             qp.AddParamInt("EmployeeID", lEmployeeID);
             int lEmployeeVacationsID = DataMethods.glGetDBValuePQ(oClientInfo, "EmployeeVacationsID", "tdEmployeeVacations",
                                                                   "CalendarYear in (@StartYear, @EndYear) AND EmployeeID=@EmployeeID", qp, 0,
-                                                                    PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                                                                    PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return lEmployeeVacationsID;
         }
@@ -769,7 +769,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             // dtMinDate, across all years. The total is written only to the row for lCalendarYear.
             var rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "AbsenceDayCount, AbsenceStartDate", "tdEmployeeLeaveRequests",
                     "EmployeeID=@EmployeeID AND EmployeeLeaveRequestStatusID=2",
-                    new QueryParams("EmployeeID", lEmployeeID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                    new QueryParams("EmployeeID", lEmployeeID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // With no approved request at all, the stored value stays untouched and 0 is returned.
             if (rs.RecordCount > 0)
             {
@@ -812,7 +812,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             return DataMethods.gcGetDBValuePQ(oClientInfo, "SUM(AbsenceDayCount)", "tdEmployeeLeaveRequests r INNER JOIN tdAbsenteeismTypes t ON r.AbsenteeismTypeID=t.AbsenteeismTypeID",
                                     "r.EmployeeID=@EmployeeID AND DATEPART(yyyy,r.AbsenceStartDate)=@CalendarYear AND ((r.EmployeeLeaveRequestStatusID=2 AND t.ApprovalChain=0) " +
                                     "OR (r.EmployeeLeaveRequestStatusID=5 AND t.ApprovalChain=-1)) AND t.SubstractFromTotal=@SubstractFromTotal", qp, 0,
-                                    PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                                    PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         public static decimal gcGetApprovedVacationDays (ClientInfo oClientInfo, int lEmployeeID, int lCalendarYear)
@@ -832,7 +832,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             return DataMethods.gcGetDBValuePQ(oClientInfo, "SUM(AbsenceDayCount)", "tdEmployeeLeaveRequests r INNER JOIN tdAbsenteeismTypes t ON r.AbsenteeismTypeID=t.AbsenteeismTypeID",
                                     "r.EmployeeID=@EmployeeID AND DATEPART(yyyy,r.AbsenceStartDate)=@CalendarYear AND ((r.EmployeeLeaveRequestStatusID=2 AND t.ApprovalChain=0) " +
                                     "OR (r.EmployeeLeaveRequestStatusID=5 AND t.ApprovalChain=-1)) AND t.SubstractFromTotal<>-1", qp, 0,
-                                    PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                                    PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
         #endregion
         #region Utilities
@@ -910,7 +910,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                 oParams.AddParamInt("EmployeeLeaveRequestsID", lEmployeeLeaveRequestsID);
                 if (DataMethods2.glDBUpdatePQ(oClientInfo, "tdEmployeeLeaveRequestLogs", sbSets.ToString(), "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", oParams) > 0)
                     return DataMethods.glGetDBValuePQ(oClientInfo, "EmployeeLeaveRequestLogID", "tdEmployeeLeaveRequestLogs", "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID",
-                        new QueryParams("EmployeeLeaveRequestsID", lEmployeeLeaveRequestsID), 0, PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                        new QueryParams("EmployeeLeaveRequestsID", lEmployeeLeaveRequestsID), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 else
                     return 0;
             }
@@ -930,7 +930,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             QueryParams qp = new QueryParams("EmployeeID", lEmployeeID);
             qp.AddParamInt("CalendarYear", lYear);
             Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*", "tdEmployeeVacations",
-                                                            "EmployeeID=@EmployeeID AND CalendarYear=@CalendarYear", qp, "", "", PublicEnums.wfEnumDataSources.wfDataSourceServer);
+                                                            "EmployeeID=@EmployeeID AND CalendarYear=@CalendarYear", qp, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             return rs;
         }
 

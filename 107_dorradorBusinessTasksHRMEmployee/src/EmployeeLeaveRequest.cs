@@ -183,7 +183,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             {
                 EmployeeLeaveRequestsID = lEmployeeLeaveRequestsID;
 
-                Recordset rs = oClientInfo.grsGetDBRecordsetPQ("*", "tdEmployeeLeaveRequests", "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", lEmployeeLeaveRequestsID), "", "", wfEnumDataSources.AUTO);
+                Recordset rs = oClientInfo.grsGetDBRecordsetPQ("*", "tdEmployeeLeaveRequests", "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", lEmployeeLeaveRequestsID), "", "", wfEnumDataSources.wfDataSourceData);
 
                 this.EmployeeID = rs["EmployeeID"].lValue;
                 this.EmployeeMatchcode = msGetEmployeeMatchcode(EmployeeID);
@@ -249,7 +249,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
 
         private bool mbInitAbsenteeismProperties()
         {
-            Recordset rs = oClientInfo.grsGetDBRecordsetPQ("*", "tdAbsenteeismTypes", "AbsenteeismTypeID=@AbsenteeismTypeID", new QueryParams("AbsenteeismTypeID", AbsenteeismTypeID), "", "", wfEnumDataSources.AUTO);
+            Recordset rs = oClientInfo.grsGetDBRecordsetPQ("*", "tdAbsenteeismTypes", "AbsenteeismTypeID=@AbsenteeismTypeID", new QueryParams("AbsenteeismTypeID", AbsenteeismTypeID), "", "", wfEnumDataSources.wfDataSourceData);
             if (rs.EOF) return false;
             this.IsAbsenceReplacementRequired = rs["IsAbsenceReplacementRequired"].bValue;
             this.SubstractFromTotal = rs["SubstractFromTotal"].lValue;
@@ -381,7 +381,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                 else // genehmigung ablehnung oder mal wieder abgelehnt
                 {
                     //Tempappointment löschen falls vorhanden
-                    int lPlannedAbsenceTaskID = oClientInfo.glGetDBValuePQ("PlannedAbsenceTaskID", "tdEmployeeLeaveRequests", sWhere, oParam, 0, wfEnumDataSources.AUTO);
+                    int lPlannedAbsenceTaskID = oClientInfo.glGetDBValuePQ("PlannedAbsenceTaskID", "tdEmployeeLeaveRequests", sWhere, oParam, 0, wfEnumDataSources.wfDataSourceData);
 
                     if (lPlannedAbsenceTaskID != 0)
                         EmployeeAbsencesTools.gbDeleteTmpAppointment(oClientInfo, lPlannedAbsenceTaskID);
@@ -390,7 +390,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                     int lResourceID = GeneralProperties.glGetGeneralProperty(oClientInfo, "AddResourceIDForAbsenceAppointment");
                     if (lResourceID > 0)
                     {
-                        int lAddApptTaskID = oClientInfo.glGetDBValuePQ("AddApptTaskID", "tdEmployeeLeaveRequests", sWhere, oParam, 0, wfEnumDataSources.AUTO);
+                        int lAddApptTaskID = oClientInfo.glGetDBValuePQ("AddApptTaskID", "tdEmployeeLeaveRequests", sWhere, oParam, 0, wfEnumDataSources.wfDataSourceData);
                         if (lAddApptTaskID > 0)
                         {
                             if (!EmployeeAbsencesTools.gbDeleteTmpAppointment(oClientInfo, lAddApptTaskID))
@@ -453,7 +453,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                                 return false;
                             }
                             //Benachrichtigungsaufgabe für die Vertretung als erledigt markieren
-                            int lNotifactionTaskID = oClientInfo.glGetDBValuePQ("ReplacementNotificationTaskID", "tdEmployeeLeaveRequests", sWhere, oParam, 0, wfEnumDataSources.AUTO);
+                            int lNotifactionTaskID = oClientInfo.glGetDBValuePQ("ReplacementNotificationTaskID", "tdEmployeeLeaveRequests", sWhere, oParam, 0, wfEnumDataSources.wfDataSourceData);
 
                             if (lNotifactionTaskID > 0)
                                 oClientInfo.oDataConn.glDBUpdatePQ("tsTasks", "TaskDone=-1", "TaskID=@TaskID", new QueryParams("TaskID", lNotifactionTaskID));
@@ -471,7 +471,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                     }
                 }
 
-                Recordset rsBefore = oClientInfo.grsGetDBRecordsetPQ("*", "tdEmployeeLeaveRequestLogs", sWhere, oParam, "", "", wfEnumDataSources.AUTO);
+                Recordset rsBefore = oClientInfo.grsGetDBRecordsetPQ("*", "tdEmployeeLeaveRequestLogs", sWhere, oParam, "", "", wfEnumDataSources.wfDataSourceData);
 
                 int lLogId = EmployeeAbsencesTools.glLogLeaveRequest(oClientInfo, oReq, lEmployeeLeaveRequestsID);
 
@@ -483,7 +483,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
 
                 if (ChangeLogMethods.gbChangeLogWithValues(oClientInfo, (int)pmChangeLog.AbsenceRequest))
                 {
-                    Recordset rsAfter = oClientInfo.grsGetDBRecordsetPQ("*", "tdEmployeeLeaveRequestLogs", "EmployeeLeaveRequestLogID=@EmployeeLeaveRequestLogID", new QueryParams("EmployeeLeaveRequestLogID", lLogId), "", "", wfEnumDataSources.AUTO);
+                    Recordset rsAfter = oClientInfo.grsGetDBRecordsetPQ("*", "tdEmployeeLeaveRequestLogs", "EmployeeLeaveRequestLogID=@EmployeeLeaveRequestLogID", new QueryParams("EmployeeLeaveRequestLogID", lLogId), "", "", wfEnumDataSources.wfDataSourceData);
 
                     if (!ChangeLogMethods.gbWriteChangeLogChange(oClientInfo, "EmployeeLeaveRequestLogs", lLogId.ToString(), "", rsBefore, rsAfter, oClientInfo.oClientProperties.sCurrentUser))
                     {
@@ -555,7 +555,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                     else if (lRequestStatus == (int)EmployeeLeaveRequestStatusesEnum.Declined || lRequestStatus == (int)EmployeeLeaveRequestStatusesEnum.Canceled)
                     {
                         //delete ResourceAbsence
-                        int lAbsenceID = oClientInfo.glGetDBValuePQ("AbsenceID", "tdResourceAbsences", "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", oParam, 0, wfEnumDataSources.AUTO);
+                        int lAbsenceID = oClientInfo.glGetDBValuePQ("AbsenceID", "tdResourceAbsences", "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", oParam, 0, wfEnumDataSources.wfDataSourceData);
                         if (lAbsenceID > 0)
                         {
                             oParam.AddParamInt("AbsenceID", lAbsenceID);
@@ -801,7 +801,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
 
                 if (ChangeLogMethods.gbChangeLogWithValues(oClientInfo, (int)pmChangeLog.AbsenceRequest))
                 {
-                    Recordset rs = oClientInfo.grsGetDBRecordsetPQ("*", "tdEmployeeLeaveRequestLogs", "EmployeeLeaveRequestLogID=@EmployeeLeaveRequestLogID", new QueryParams("EmployeeLeaveRequestLogID", lLogId), "", "", wfEnumDataSources.AUTO);
+                    Recordset rs = oClientInfo.grsGetDBRecordsetPQ("*", "tdEmployeeLeaveRequestLogs", "EmployeeLeaveRequestLogID=@EmployeeLeaveRequestLogID", new QueryParams("EmployeeLeaveRequestLogID", lLogId), "", "", wfEnumDataSources.wfDataSourceData);
 
                     // Neu erstellte Datensätze müssen nicht verglichen werden.
                     if (!ChangeLogMethods.gbWriteChangeLogNew(oClientInfo, "EmployeeLeaveRequestLogs", lLogId.ToString(), "", rs, oClientInfo.oClientProperties.sCurrentUser))
@@ -1039,7 +1039,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             if (!IsAbsenceReplacementRequired) return true;
             if (AbsenceReplacementEmployeeID == 0) return false;
 
-            FastRecordset rs = oClientInfo.gfrsGetFastRecordsetPQ("UserAccount,EmployeeID", "tdEmployees", "EmployeeID=@EmployeeID", new QueryParams("EmployeeID", AbsenceReplacementEmployeeID), "", "", wfEnumDataSources.AUTO);
+            FastRecordset rs = oClientInfo.gfrsGetFastRecordsetPQ("UserAccount,EmployeeID", "tdEmployees", "EmployeeID=@EmployeeID", new QueryParams("EmployeeID", AbsenceReplacementEmployeeID), "", "", wfEnumDataSources.wfDataSourceData);
 
             if (rs.EOF) return false;
             string sUserName = rs[0].sValue;
@@ -1078,7 +1078,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
 
         public static int glGetRequestStatus(ClientInfo oClientInfo, int lEmployeeLeaveRequestsID)
         {
-            return oClientInfo.glGetDBValuePQ("EmployeeLeaveRequestStatusID", "tdEmployeeLeaveRequests", "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", lEmployeeLeaveRequestsID), 0, wfEnumDataSources.AUTO);
+            return oClientInfo.glGetDBValuePQ("EmployeeLeaveRequestStatusID", "tdEmployeeLeaveRequests", "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", lEmployeeLeaveRequestsID), 0, wfEnumDataSources.wfDataSourceData);
         }
 
     }

@@ -80,7 +80,7 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 			// The whole list is quoted once, and each comma then becomes a closing and opening
 			// quote pair, so "a,b" turns into 'a','b' inside NOT IN.
 			if (sExclude.bIsNotNullOrEmpty()) {sExcludeClause = " AND FieldName NOT IN (" + StringFunctions.Replace(DataTools.gsStr2Sql(sExclude), ",", "','", true) + ") ";}
-			rs = DataMethods.grsGetDBRecordset(oClientInfo, "FieldName,FieldDesc,DefaultWidth", "tsEntityOptionalFields", "EntityName=" + DataTools.gsStr2Sql(sEntity) + sExcludeClause, "", "PosIndex", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfData_System);
+			rs = DataMethods.grsGetDBRecordset(oClientInfo, "FieldName,FieldDesc,DefaultWidth", "tsEntityOptionalFields", "EntityName=" + DataTools.gsStr2Sql(sEntity) + sExcludeClause, "", "PosIndex", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rs.EOF)
 			{
 				// Columns are added in PosIndex order and always flagged optional, so
@@ -116,7 +116,7 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 			if (sReplaceTable.bIsNotNullOrEmpty() && (StringFunctions.Right(sReplaceTable, 1) != ".")) {sReplaceTable = sReplaceTable + ".";}
 			if (sReplaceWith.bIsNotNullOrEmpty() && (StringFunctions.Right(sReplaceWith, 1) != ".")) { sReplaceWith = sReplaceWith + ".";}
 			if (sExclude.bIsNotNullOrEmpty()) {sExcludeClause = " AND FieldName NOT IN (" + StringFunctions.Replace(DataTools.gsStr2Sql(sExclude), ",", "','", true) + ") ";}
-			frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "FieldName", "tsEntityOptionalFields", "EntityName=" + DataTools.gsStr2Sql(sEntity) + sExcludeClause, "", "PosIndex", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfData_System);
+			frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "FieldName", "tsEntityOptionalFields", "EntityName=" + DataTools.gsStr2Sql(sEntity) + sExcludeClause, "", "PosIndex", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!frs.EOF)
 			{
 				sExpression = frs[0].sValue;
@@ -157,7 +157,7 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 			// The setting name comes from the session cache under the report name, and settings
 			// are looked up per current user. A missing row yields 0, which is treated as no
 			// settings.
-			lSettingID = DataMethods.glGetDBValue(oClientInfo, "SettingID", "tsReportingSettings", "ReportingSettingName=" + DataTools.gsStr2Sql(sSettingsName) + " AND UserName=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfData_Base);
+			lSettingID = DataMethods.glGetDBValue(oClientInfo, "SettingID", "tsReportingSettings", "ReportingSettingName=" + DataTools.gsStr2Sql(sSettingsName) + " AND UserName=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// Without saved settings, regular columns are shown and optional ones are hidden.
 			if (lSettingID == 0) {return !bOptionalCol;}
 			Recordset rs;
@@ -167,10 +167,10 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 			// lookup runs only if the translation differs or has no entry.
 			if (sColTranslated != sCol)
 			{
-				rs = DataMethods.grsGetDBRecordset(oClientInfo, "ShowCol", "tsReportingSettingCols", "SettingID=" + lSettingID.ToString() + " AND ColDesc=" + DataTools.gsStr2Sql(sColTranslated), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfData_Base);
+				rs = DataMethods.grsGetDBRecordset(oClientInfo, "ShowCol", "tsReportingSettingCols", "SettingID=" + lSettingID.ToString() + " AND ColDesc=" + DataTools.gsStr2Sql(sColTranslated), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (!rs.EOF) {return rs["ShowCol"].bValue;}
 			}
-			rs = DataMethods.grsGetDBRecordset(oClientInfo, "ShowCol", "tsReportingSettingCols", "SettingID=" + lSettingID.ToString() + " AND ColDesc=" + DataTools.gsStr2Sql(sCol), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfData_Base);
+			rs = DataMethods.grsGetDBRecordset(oClientInfo, "ShowCol", "tsReportingSettingCols", "SettingID=" + lSettingID.ToString() + " AND ColDesc=" + DataTools.gsStr2Sql(sCol), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (!rs.EOF) {return rs["ShowCol"].bValue;}
 			else {return !bOptionalCol;}
 		}
@@ -251,7 +251,7 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 			// Only attributes the user may see and that target this entity are listed, sorted by
 			// description.
 			sPerstr = sPerstr.gsClauseAnd("tdAttributeTargets.AttributeEntity = " + lEntityID.ToString());
-			rsa = DataMethods.grsGetDBRecordset(oClientInfo, "tdAttributes.AttributeName, tdAttributes.AttributeDesc, tdAttributes.AttributeType, tdAttributes.FieldEntity, tdAttributes.FieldEntityDescType", "tdAttributes INNER JOIN tdAttributeTargets ON tdAttributes.AttributeName = tdAttributeTargets.AttributeName", sPerstr, "", "tdAttributes.AttributeDesc", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfData_Base);
+			rsa = DataMethods.grsGetDBRecordset(oClientInfo, "tdAttributes.AttributeName, tdAttributes.AttributeDesc, tdAttributes.AttributeType, tdAttributes.FieldEntity, tdAttributes.FieldEntityDescType", "tdAttributes INNER JOIN tdAttributeTargets ON tdAttributes.AttributeName = tdAttributeTargets.AttributeName", sPerstr, "", "tdAttributes.AttributeDesc", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rsa.EOF)
 			{
 				
@@ -274,7 +274,7 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 				else if ((rsa["AttributeType"].lValue == (int)dorrador.Sys.Main.PublicEnums.wfEnumAttributeTypes.wfAttributeEntityReference))
 				{
 					// user reference - get names
-					Recordset rse = DataMethods.grsGetDBRecordset(oClientInfo, "DBIndexField,ExternalIndexField,DescriptionField,DBTableName,DBDefaultClause,DescriptionTable,DescriptionClause,DBIndexFieldType", "tsEntities", "EntityName=" + rsa["FieldEntity"].sValue.gs2Sql(),"", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfData_System);
+					Recordset rse = DataMethods.grsGetDBRecordset(oClientInfo, "DBIndexField,ExternalIndexField,DescriptionField,DBTableName,DBDefaultClause,DescriptionTable,DescriptionClause,DBIndexFieldType", "tsEntities", "EntityName=" + rsa["FieldEntity"].sValue.gs2Sql(),"", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					// A referenced entity is shown through a correlated subquery that reads its
 					// number and/or description according to FieldEntityDescType.
 					if (!rse.EOF)

@@ -145,7 +145,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
                 {
                     // On timer runs the starting folder is only included if its "Synchronize"
                     // column is set; a manual run always includes it.
-                    if(!bTimerService || OutSqlMethods.gbGetDBValue(oClientInfo, "Synchronize", "tdMailFolders", "MailFolderID=" + lFolderID, false, PublicEnums.wfEnumDataSources.dsConnection))
+                    if(!bTimerService || OutSqlMethods.gbGetDBValue(oClientInfo, "Synchronize", "tdMailFolders", "MailFolderID=" + lFolderID, false, PublicEnums.wfEnumDataSources.wfDataSourceData))
                         oFolders.Add(oFolder);
                     
                     Recordset rsSubFolder = FolderFunctionsImap.frsGetSubFolders(oClientInfo, lFolderID);
@@ -385,10 +385,10 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
                             sBaseFolderName = oFolder.get_sProp("ImapFolderName", "");
                             break;
                         default:
-                            string sMailFolderType = OutSqlMethods.gsGetDBValue(oClientInfo, "MailFolderType", "tdMailFolders", "MailFolderID=" + lBaseFolderID.ToString(), "", PublicEnums.wfEnumDataSources.dsConnection);
+                            string sMailFolderType = OutSqlMethods.gsGetDBValue(oClientInfo, "MailFolderType", "tdMailFolders", "MailFolderID=" + lBaseFolderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             if(string.Equals(sMailFolderType, "mfIMAP"))
                             {
-                                oClientInfo.oErrors.bAdd(0, OutDict.gsTranslate(oClientInfo, "Ordner sollten nur als Unterordner einem IMAP-Hauptpostfach zugewiesen werden dürfen"), "", PublicEnums.wfEnumErrorTypes.Error, 0);
+                                oClientInfo.oErrors.bAdd(0, OutDict.gsTranslate(oClientInfo, "Ordner sollten nur als Unterordner einem IMAP-Hauptpostfach zugewiesen werden dürfen"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                                 return false;
                             }
                             // The base folder is replaced by the main folder, and its properties
@@ -439,11 +439,11 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
             {
                 DynamicObject oFolder = FolderFunctionsImap.goLoadFolderProperties(oClientInfo, lFolderID);
                 string sFolderName = oFolder.get_sProp("ImapFolderName", "");
-                int lSentFolderID = OutSqlMethods.glGetDBValue(oClientInfo, "MailFolderID", "tdMailFolderProperties", "PropertyName='IMAPOutgoingMailFolderID' AND PropertyValue=" + dorrador.Sys.Data.Extensions.gs2Sql(lFolderID), 0, PublicEnums.wfEnumDataSources.dsConnection);
+                int lSentFolderID = OutSqlMethods.glGetDBValue(oClientInfo, "MailFolderID", "tdMailFolderProperties", "PropertyName='IMAPOutgoingMailFolderID' AND PropertyValue=" + dorrador.Sys.Data.Extensions.gs2Sql(lFolderID), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // The setting is ignored when the referencing account folder no longer exists in
                 // tdMailFolders.
-                if(lSentFolderID > 0 && OutSqlMethods.gbDBExists(oClientInfo, "MailFolderID", "tdMailFolders", "MailFolderID=" + lSentFolderID, PublicEnums.wfEnumDataSources.dsConnection))
+                if(lSentFolderID > 0 && OutSqlMethods.gbDBExists(oClientInfo, "MailFolderID", "tdMailFolders", "MailFolderID=" + lSentFolderID, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     // oFolder is replaced only to name the outgoing account in the message; the
                     // method returns right after.
@@ -1002,7 +1002,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
                                 sMsg = StringFunctions.Replace(sMsg, "$1$", sMailIDs, true);
                                 sMsg = StringFunctions.Replace(sMsg, "$2$", sourceFolder.get_sProp("ImapFolderName", ""), true);
                                 sMsg = StringFunctions.Replace(sMsg, "$3$", targetFolder.get_sProp("ImapFolderName", ""), true);
-                                oClientInfo.LogSysEvent(OutDict.gsTranslate(oClientInfo, sMsg), wfEnumEventLogEntryTypes.Info);
+                                oClientInfo.LogSysEvent(OutDict.gsTranslate(oClientInfo, sMsg), wfEnumEventLogEntryTypes.Information);
                             }
                         }
                         else

@@ -49,7 +49,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
                 sClause = sClause.gsClauseAnd("FolderID=" + lFolderID.ToString());
 
             // Returns 0 when no row matches, so callers treat 0 as "mail not stored".
-            return oClientInfo.glGetDBValue("MailID", "tdMailInfos", sClause, 0, wfEnumDataSources.wfds_Main);
+            return oClientInfo.glGetDBValue("MailID", "tdMailInfos", sClause, 0, wfEnumDataSources.wfDataSourceData);
         }
         /// <summary>
         /// Aktualisiert die FolderID einer E-Mail
@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
         internal static string fsGetMailSubject(ClientInfo oClientInfo, int lMailID)
         {
             // Returns an empty string when the mail does not exist.
-            return oClientInfo.gsGetDBValue("Subject", "tdMailInfos", "MailID=" + lMailID.ToString(), "",wfEnumDataSources.wfds_Main);
+            return oClientInfo.gsGetDBValue("Subject", "tdMailInfos", "MailID=" + lMailID.ToString(), "",wfEnumDataSources.wfDataSourceData);
         }
 
         internal static int fsGetMailID(ClientInfo oClientInfo, string sUniqueID, int lMailFolderID)
@@ -79,12 +79,12 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
             sClause = sClause.gsClauseAnd("FolderID=" + lMailFolderID.ToString());
 
             // Returns 0 when the mail is not stored in this folder.
-            return oClientInfo.glGetDBValue("MailID", "tdMailInfos", sClause, 0, wfEnumDataSources.wfds_Main);
+            return oClientInfo.glGetDBValue("MailID", "tdMailInfos", sClause, 0, wfEnumDataSources.wfDataSourceData);
         }
 
         internal static string fsGetMailMessageID(ClientInfo oClientInfo, int lMailID)
         {
-            return oClientInfo.gsGetDBValue("MessageID", "tdMailInfos", "MailID=" + lMailID.ToString(), "", wfEnumDataSources.wfds_Main);
+            return oClientInfo.gsGetDBValue("MessageID", "tdMailInfos", "MailID=" + lMailID.ToString(), "", wfEnumDataSources.wfDataSourceData);
         }
 
 
@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
           // Returns only the MailID and the provider id of each mail, enough to compare local
           // mails against the server folder.
           return  DataMethods.grsGetDBRecordset(oClientInfo, "MailID,MessageProviderID","tdMailInfos", 
-                   "FolderID="+lFolderID.ToString(),"","",wfEnumDataSources.wfds_Main);
+                   "FolderID="+lFolderID.ToString(),"","",wfEnumDataSources.wfDataSourceData);
 
         }
 
@@ -111,14 +111,14 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
         /// <returns></returns>
         internal static int flGetMailAnswerState(ClientInfo oClientInfo, int lMailID)
         {
-            return oClientInfo.glGetDBValue("AnswerState", "tdMailInfos", "MailID="+lMailID.ToString(),0, wfEnumDataSources.wfds_Main);
+            return oClientInfo.glGetDBValue("AnswerState", "tdMailInfos", "MailID="+lMailID.ToString(),0, wfEnumDataSources.wfDataSourceData);
         }
 
         internal static bool fbGetMailDeleteState(ClientInfo oClientInfo, int lMailID)
         {
             // A FolderID of -2 marks a mail as deleted. A missing MailID yields the default 0, so
             // it reports false.
-            return oClientInfo.glGetDBValue("FolderID", "tdMailInfos", "MailID=" + lMailID.ToString(), 0, wfEnumDataSources.wfds_Main) == -2;
+            return oClientInfo.glGetDBValue("FolderID", "tdMailInfos", "MailID=" + lMailID.ToString(), 0, wfEnumDataSources.wfDataSourceData) == -2;
         }
 
         #endregion

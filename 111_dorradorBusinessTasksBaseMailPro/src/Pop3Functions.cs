@@ -88,7 +88,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
       // never reaches the logout below.
       if (sMailAddress.bIsNotNullOrEmpty())
       {
-        EmailClient oEmailClient = DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='MailSendUseRebex' AND UserID='ALL'", false, wfEnumDataSources.wfeDataPrimary) ? new EmailClientRebex() : new EmailClient();
+        EmailClient oEmailClient = DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='MailSendUseRebex' AND UserID='ALL'", false, wfEnumDataSources.wfDataSourceData) ? new EmailClientRebex() : new EmailClient();
         oEmailClient.gbSetUpClient(oClientInfo, oFolderInfo.get_sProp("User"));
         // The test mail is sent synchronously so its success can be logged as the next step.
         oEmailClient.bAllowAsyncTransfer = false;
@@ -177,7 +177,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
     {
       QueryParams oParams = new QueryParams("ID", sUniqueID);
       oParams.AddParamInt("FolderID", lFolderID);
-      FastRecordset oRS = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "MailID,MessageProviderID", "tdMailInfos", "OrigFolderID=@FolderID AND MessageProviderID=@ID ", oParams, "", "", wfEnumDataSources.wfeDataPrimary);
+      FastRecordset oRS = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "MailID,MessageProviderID", "tdMailInfos", "OrigFolderID=@FolderID AND MessageProviderID=@ID ", oParams, "", "", wfEnumDataSources.wfDataSourceData);
       while (!oRS.EOF)
       {
         if (sUniqueID == oRS[1].sValue)
@@ -207,13 +207,13 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
     internal static HashSet<string> mGetLocalMailIds(ClientInfo oClientInfo, string sUniqueID, int lFolderID)
     {
       HashSet<string> oMessageProviderIDs = new HashSet<string>();
-      FastRecordset oRS = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "MessageProviderID", "tdMailInfos", "OrigFolderID=@FolderID AND MessageProviderID IS NOT NULL", new QueryParams("FolderID", lFolderID), "", "", wfEnumDataSources.wfeDataPrimary);
+      FastRecordset oRS = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "MessageProviderID", "tdMailInfos", "OrigFolderID=@FolderID AND MessageProviderID IS NOT NULL", new QueryParams("FolderID", lFolderID), "", "", wfEnumDataSources.wfDataSourceData);
       while (!oRS.EOF)
       {
         oMessageProviderIDs.Add(oRS[0].sValue);
         oRS.MoveNext();
       }
-      oRS = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "MessageProviderID", "tdMailInfos", "OrigFolderID=@FolderID AND MessageProviderID IS NOT NULL", new QueryParams("FolderID", 0), "", "", wfEnumDataSources.wfeDataPrimary);
+      oRS = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "MessageProviderID", "tdMailInfos", "OrigFolderID=@FolderID AND MessageProviderID IS NOT NULL", new QueryParams("FolderID", 0), "", "", wfEnumDataSources.wfDataSourceData);
       while (!oRS.EOF)
       {
         oMessageProviderIDs.Add(oRS[0].sValue);

@@ -216,7 +216,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
         {
           oHandler = new RebexHandler(oClientInfo, oFolderInfo);
         }
-        else if (DataMethods.gbGetDBValue (oClientInfo, "PropertyValue", "tdMailFolderProperties", "MailFolderID=0 AND PropertyName='UseNewPOP3'", true, wfEnumDataSources.wfRead))
+        else if (DataMethods.gbGetDBValue (oClientInfo, "PropertyValue", "tdMailFolderProperties", "MailFolderID=0 AND PropertyName='UseNewPOP3'", true, wfEnumDataSources.wfDataSourceData))
         {
           oHandler = new POP3Handler(oClientInfo, oFolderInfo);
         }
@@ -268,7 +268,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
         if (oFolderInfo.get_bProp("LogInfo", false)) 
         {
           DateTime  dtZeitStart = DataTypeFunctions.gdtCDate(oClientInfo.oSessionCache.gsGetValue("TimerService", "Time", "Start", ""));
-          int  lZeitraum = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", msGetMailFolderClause(0, "AddMinutes"), 20, wfEnumDataSources.wfRead);
+          int  lZeitraum = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", msGetMailFolderClause(0, "AddMinutes"), 20, wfEnumDataSources.wfDataSourceData);
           //-----------------------------------------------------
           oClientInfo.LogSysEvent("Postfach mit Zeitverzögerung: "
             + lFolderId.ToString() + StringFunctions.vbCrLf() 
@@ -307,16 +307,16 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
         bShop = string.Equals(oClientInfo.oClientProperties.sCurrentUser, "Shop", StringComparison.InvariantCultureIgnoreCase);
         //---------------------------
         lFolderID = oFolderInfo.get_lProp("FolderID", 0);
-        int lMaxMailGroesse = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID='ALL' AND PropertyName = 'MaxMailSize'", 0, wfEnumDataSources.wfRead);
-        lTimerRange = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", msGetMailFolderClause(0, "AddMinutes"), 20, wfEnumDataSources.wfRead);
+        int lMaxMailGroesse = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID='ALL' AND PropertyName = 'MaxMailSize'", 0, wfEnumDataSources.wfDataSourceData);
+        lTimerRange = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", msGetMailFolderClause(0, "AddMinutes"), 20, wfEnumDataSources.wfDataSourceData);
         //---------------------------
         bool bLogMailInfos = oFolderInfo.get_bProp("LogInfo", false);
-        bool bLogMailUnchecked = DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", msGetMailFolderClause(lFolderID, "GetMailsUnchecked"), false, wfEnumDataSources.wfRead);
-        int lServerLifetimeDays = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", msGetMailFolderClause(lFolderID, "ServerLifetimeDays"), 0, wfEnumDataSources.wfRead);//Serverspeicherdauer
+        bool bLogMailUnchecked = DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", msGetMailFolderClause(lFolderID, "GetMailsUnchecked"), false, wfEnumDataSources.wfDataSourceData);
+        int lServerLifetimeDays = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailFolderProperties", msGetMailFolderClause(lFolderID, "ServerLifetimeDays"), 0, wfEnumDataSources.wfDataSourceData);//Serverspeicherdauer
         //----------------------------------------------------
         dtTimerStart = DataTypeFunctions.gdtCDate(oClientInfo.oSessionCache.gsGetValue("TimerService", "Time", "Start", ""));
         //------------------------------------------------
-        string sMailOwner = DataMethods.gsGetDBValue(oClientInfo, "Owner", "tdMailFolders", "MailFolderID=" + lFolderID.ToString(), "", wfEnumDataSources.wfRead);
+        string sMailOwner = DataMethods.gsGetDBValue(oClientInfo, "Owner", "tdMailFolders", "MailFolderID=" + lFolderID.ToString(), "", wfEnumDataSources.wfDataSourceData);
         //------------------------------------------------
         string sPermission = string.Empty;
         DBFunctions.gsGetFolderPermission(oClientInfo, oFolderInfo, ref sPermission);
@@ -548,7 +548,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
             else
             {
               //---------
-              if (bDeleteExistingMails || (bDelete && mbServerLifetimeExpired(lServerLifetimeDays, DataMethods.gdtGetDBValue(oClientInfo, "MailDate", "tdMailInfos", "MailID=" + lMailIDExisting.ToString(), DateTime.MinValue, wfEnumDataSources.wfRead))))
+              if (bDeleteExistingMails || (bDelete && mbServerLifetimeExpired(lServerLifetimeDays, DataMethods.gdtGetDBValue(oClientInfo, "MailDate", "tdMailInfos", "MailID=" + lMailIDExisting.ToString(), DateTime.MinValue, wfEnumDataSources.wfDataSourceData))))
                 oHandler.gbDeleteMessage(lMailCount);
             }
           }
@@ -612,7 +612,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
             DataMethods2.glDBUpdate(oClientInfo, "tsDatabases", "LastTimerTick=" + DataTools.gsDateTime2Sql(DateTime.Now.AddSeconds(dAddSeconds)), 
                 "DatabaseName = " + DataTools.gsStr2Sql(oClientInfo.oClientProperties.get_sCurrentDatabase(false)) + 
                 " AND LastTimerTick<" + DataTools.gsDateTime2Sql(DateTime.Now.AddSeconds(dAddSeconds)), 
-                wfEnumDataSources.wfWrite);
+                wfEnumDataSources.wfDataSourceData);
           }
         }
       }
@@ -658,7 +658,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
       try
       {
         Recordset record = DataMethods.grsGetDBRecordset(oClientInfo, "MailID,MessageID,MailDate", 
-            "tdMailInfos", "MessageID IS NOT NULL AND (OrigFolderID=0 OR OrigFolderID=" + lFolderID.ToString() + ")", "", "", wfEnumDataSources.wfRead);
+            "tdMailInfos", "MessageID IS NOT NULL AND (OrigFolderID=0 OR OrigFolderID=" + lFolderID.ToString() + ")", "", "", wfEnumDataSources.wfDataSourceData);
         while (record.EOF == false)
         {
           // The key is the MessageID followed by the date text. Rows sharing a key keep the first

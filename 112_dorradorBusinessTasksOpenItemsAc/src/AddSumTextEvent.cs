@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                     const string sSort = "CurrUnit";
                     try
                     {
-                        Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTable, sbClause.ToString(), sSort, "", wfEnumDataSources.wfMainDBAll);
+                        Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTable, sbClause.ToString(), sSort, "", wfEnumDataSources.wfDataSourceData);
                         // The sum text is added only when exactly one row comes back, so one
                         // amount is shown with one currency.
                         if (rs.RecordCount == 1)

@@ -22,7 +22,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 
         public bool bGetItemList(ClientInfo oClientInfo, string sParams, ref string sItemList)
         {
-            FastRecordset frsOpenItems = DataMethods.gfrsGetFastRecordset(oClientInfo, "OpenItemID", msGetTables(oClientInfo, sParams), msGetClause(), "", "", wfEnumDataSources.wfMainDBAll);
+            FastRecordset frsOpenItems = DataMethods.gfrsGetFastRecordset(oClientInfo, "OpenItemID", msGetTables(oClientInfo, sParams), msGetClause(), "", "", wfEnumDataSources.wfDataSourceData);
             if (!frsOpenItems.EOF)
             {
                 // The reported count is the number of matching items at listing time, not the
@@ -53,11 +53,11 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             string sClauseCleanOpenItem = msGetClause();
             string sTables = msGetTables(oClientInfo, sParams);
             // A set ID1 means a difference invoice is wanted; the maximum difference then stays 0.
-            bool bCreateDiffInvoice = DataMethods.gbGetDBValue(oClientInfo, "t.ID1", sTables, sClauseCleanOpenItem, false, wfEnumDataSources.wfMainDBAll);
+            bool bCreateDiffInvoice = DataMethods.gbGetDBValue(oClientInfo, "t.ID1", sTables, sClauseCleanOpenItem, false, wfEnumDataSources.wfDataSourceData);
             decimal rMaxDifference = 0.0M;
             if (!bCreateDiffInvoice)
             {
-                rMaxDifference = DataMethods.gcGetDBValue(oClientInfo, "t.Value1", sTables, sClauseCleanOpenItem, 0.0m, wfEnumDataSources.wfMainDBAll);
+                rMaxDifference = DataMethods.gcGetDBValue(oClientInfo, "t.Value1", sTables, sClauseCleanOpenItem, 0.0m, wfEnumDataSources.wfDataSourceData);
             }
             // With no difference invoice and a zero maximum difference there is nothing to settle,
             // so the item is skipped.

@@ -166,12 +166,12 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                 else
                     sSQL = "BookingID=" + lRefBookingID + " AND OpenItemNr=" + DataTools.gsStr2Sql(oOpenItem.sOpenItemNr) + " AND BookingSource=" + oOpenItem.lBookingSource;
 
-                orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID, CurrUnit, BookingID, HasSumCashDiscountable, SumInvoicedCashDiscountable", "tdOpenItemsCredMain", sSQL, "", "", wfEnumDataSources.wfSQLDB);
+                orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID, CurrUnit, BookingID, HasSumCashDiscountable, SumInvoicedCashDiscountable", "tdOpenItemsCredMain", sSQL, "", "", wfEnumDataSources.wfDataSourceData);
                 //Wenn kein OP gefunden wurde über eine Buchung suchen
                 if (orsDB.EOF && lRefOpenItemID == 0 && oOpenItem.lBookingSource == 0)
                 {
                     sSQL = "BookingID=0 AND OpenItemNr=" + DataTools.gsStr2Sql(oOpenItem.sOpenItemNr) + " AND BookingSource=0 AND SupplierID=" + oOpenItem.lAccountID;
-                    orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID, CurrUnit, BookingID, HasSumCashDiscountable, SumInvoicedCashDiscountable", "tdOpenItemsCredMain", sSQL, "", "", wfEnumDataSources.wfSQLDB);
+                    orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID, CurrUnit, BookingID, HasSumCashDiscountable, SumInvoicedCashDiscountable", "tdOpenItemsCredMain", sSQL, "", "", wfEnumDataSources.wfDataSourceData);
                 }
 
                 if (orsDB.EOF)
@@ -184,7 +184,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                     lOpenItemID = orsDB.get_Fields("OpenItemID").lValue;
                     lOIBookingID = orsDB.get_Item("BookingID").lValue;
 
-                    orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "CurrRate", "tdPurchaseOrders", "OrderID=" + orsDB.get_Fields("BookingID").lValue, "", "", wfEnumDataSources.wfSQLDB);
+                    orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "CurrRate", "tdPurchaseOrders", "OrderID=" + orsDB.get_Fields("BookingID").lValue, "", "", wfEnumDataSources.wfDataSourceData);
                     if (!orsDB.EOF)
                     {
                         if (DataTypeFunctions.IsNumeric(orsDB.get_Fields("CurrRate").Value))
@@ -237,7 +237,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                                 string sDocumentNr = oOpenItem.sDocumentNr + " (" + Dictionary.gsTranslate(oClientInfo, "W-Korr.") + ")";
                                 sDocumentNr = StringFunctions.Left(sDocumentNr, 50);
 
-                                orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "InitialDate,SumInvoiced,SumInvoicedInternal", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfSQLDB);
+                                orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "InitialDate,SumInvoiced,SumInvoicedInternal", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfDataSourceData);
                                 //OP-Betrag für Berechnung der überzähligen Kursdifferenz (Ticket #262010010510393)
                                 if (!orsDB.EOF)
                                 {
@@ -337,7 +337,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             string sCondition = "OpenItemID=@OpenItemID AND Invoiced>0";
             QueryParams oQP = new QueryParams("OpenItemID", lOpenItemID);
             //Gibt es Positions, bei den  HasSumCashDiscountable NULL oder 0 ist?
-            if (DataMethods.gbDBExistsPQ(oClientInfo, "OpenItemID", "tdOpenItemsCredSub", sCondition.gsClauseAnd("ISNULL(HasSumCashDiscountable,0)=0"), oQP, wfEnumDataSources.wfSQLDB))
+            if (DataMethods.gbDBExistsPQ(oClientInfo, "OpenItemID", "tdOpenItemsCredSub", sCondition.gsClauseAnd("ISNULL(HasSumCashDiscountable,0)=0"), oQP, wfEnumDataSources.wfDataSourceData))
             {
                 lHasSumCashDiscountable = 0;
                 cSumInvoicedCashDiscountable = 0;
@@ -345,7 +345,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             else
             {
                 lHasSumCashDiscountable = -1;
-                cSumInvoicedCashDiscountable = DataMethods.gcGetDBValuePQ(oClientInfo, "SUM(SumInvoicedCashDiscountable)", "tdOpenItemsCredSub", sCondition, oQP, 0, wfEnumDataSources.wfSQLDB);
+                cSumInvoicedCashDiscountable = DataMethods.gcGetDBValuePQ(oClientInfo, "SUM(SumInvoicedCashDiscountable)", "tdOpenItemsCredSub", sCondition, oQP, 0, wfEnumDataSources.wfDataSourceData);
             }
         }
 
@@ -428,7 +428,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                     // Items with batch entries in process flag 2 are kept and only flagged as
                     // changed; only the other items may lose their main record and their batch
                     // entries.
-                    bChecked = DataMethods.gbDBExists(oClientInfo, "*", "tdPaymentBatchPos", "ProcessFlag=2 AND OpenItemID=" + lOpenItemID, wfEnumDataSources.wfSQLDB);
+                    bChecked = DataMethods.gbDBExists(oClientInfo, "*", "tdPaymentBatchPos", "ProcessFlag=2 AND OpenItemID=" + lOpenItemID, wfEnumDataSources.wfDataSourceData);
 
                     if (bChecked)
                     {
@@ -646,7 +646,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                         string sError = "(" + Dictionary.gsTranslate(oClientInfo, "Beleg") + " " + sDocumentNumber;
                         if (lOpenItemID != 0)
                             sError += ", " + Dictionary.gsTranslate(oClientInfo, "OP-Nr.") + " " + DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, "",
-                                wfEnumDataSources.wfSQLDB);
+                                wfEnumDataSources.wfDataSourceData);
 
                         sError += ")";
 
@@ -742,7 +742,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             try
             {
                 sCurrUnitOriginal = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, "",
-                    wfEnumDataSources.wfSQLDB);
+                    wfEnumDataSources.wfDataSourceData);
                 sInternalCurr = Currencies.gsCurrUnitInternal(oClientInfo, Period.glDate2Period(oClientInfo, dtBookingDate));
 
                 // cPayment holds the internal amount including cash discount, since PayedInternal
@@ -827,7 +827,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                     string sDocumentNr = sDocumentNumber + " (" + Dictionary.gsTranslate(oClientInfo, "W-Korr.") + ")";
                     sDocumentNr = StringFunctions.Left(sDocumentNr, 50);
 
-                    orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "InitialDate,SumInvoiced,SumInvoicedInternal", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfSQLDB);
+                    orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "InitialDate,SumInvoiced,SumInvoicedInternal", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfDataSourceData);
                     //OP-Betrag für Berechnung der überzähligen Kursdifferenz (Ticket #262010010510393)
                     if (!orsDB.EOF)
                     {
@@ -892,7 +892,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                         string sDocumentNr = sDocumentNumber + " (" + Dictionary.gsTranslate(oClientInfo, "W-Korr.") + ")";
                         sDocumentNr = StringFunctions.Left(sDocumentNr, 50);
 
-                        Recordset rsDB = DataMethods.grsGetDBRecordset(oClientInfo, "InitialDate,SumInvoiced,SumInvoicedInternal", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfSQLDB);
+                        Recordset rsDB = DataMethods.grsGetDBRecordset(oClientInfo, "InitialDate,SumInvoiced,SumInvoicedInternal", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfDataSourceData);
                         if (!rsDB.EOF)
                         {
                             dCurrRateSum = Currencies.gdCalcCurrRate(oClientInfo, dtBookingDate, sCurrUnitOriginal, rsDB.get_Item("SumInvoiced").cValue, rsDB.get_Item("SumInvoicedInternal").cValue);
@@ -989,8 +989,8 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             int lNewOpenItemSubID, lNewSourceSubID;
 
 
-            orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "SupplierID, CurrUnit, OpenItemNr", "tdOpenItemsCredMain", "OpenItemID=" + lTargetID, "", "", wfEnumDataSources.wfSQLDB);
-            orsDB2 = DataMethods.grsGetDBRecordset(oClientInfo, "SupplierID, CurrUnit, OpenItemNr, SumPayed, SumInvoiced, SumCashDiscount, SumPayedInternal, SumInvoicedInternal, SumCashDiscountInternal, Completed", "tdOpenItemsCredMain", "OpenItemID=" + lSourceID, "", "", wfEnumDataSources.wfSQLDB);
+            orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "SupplierID, CurrUnit, OpenItemNr", "tdOpenItemsCredMain", "OpenItemID=" + lTargetID, "", "", wfEnumDataSources.wfDataSourceData);
+            orsDB2 = DataMethods.grsGetDBRecordset(oClientInfo, "SupplierID, CurrUnit, OpenItemNr, SumPayed, SumInvoiced, SumCashDiscount, SumPayedInternal, SumInvoicedInternal, SumCashDiscountInternal, Completed", "tdOpenItemsCredMain", "OpenItemID=" + lSourceID, "", "", wfEnumDataSources.wfDataSourceData);
 
             // Items can only be combined when both exist and share supplier and currency.
             if (orsDB2.EOF || orsDB.EOF)
@@ -1181,7 +1181,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                 return false;
             }
 
-            orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID,BookingID,BookingSource,BookingDate,InvoicedExternal,PayedExternal", "tdOpenItemsCredSub", "OpenItemSubID=" + lOpenItemSubID, "", "", wfEnumDataSources.wfSQLDB);
+            orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID,BookingID,BookingSource,BookingDate,InvoicedExternal,PayedExternal", "tdOpenItemsCredSub", "OpenItemSubID=" + lOpenItemSubID, "", "", wfEnumDataSources.wfDataSourceData);
 
             if (orsDB.EOF)
             {
@@ -1205,7 +1205,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                 // Example: source PayedExternal 200 gives the condition
                 // InvoicedExternal-PayedExternal=200, which matches the target record with
                 // PayedExternal -200.
-                lBookingSubID = DataMethods.glGetDBValue(oClientInfo, "OpenItemSubID", "tdOpenItemsCredSub", "OpenItemID=" + lOpenItemID + " AND BookingSource=" + (int)wfEnumBookingSources.wfBookingSourceCombine + " AND BookingID=" + lSourceID + " AND BookingDate=" + orsDB.get_Item("BookingDate").dtValue.gs2Sql() + " AND (InvoicedExternal-PayedExternal)=" + (orsDB.get_Item("PayedExternal").cValue - orsDB.get_Item("InvoicedExternal").cValue).gs2Sql(), 0, wfEnumDataSources.wfSQLDB);
+                lBookingSubID = DataMethods.glGetDBValue(oClientInfo, "OpenItemSubID", "tdOpenItemsCredSub", "OpenItemID=" + lOpenItemID + " AND BookingSource=" + (int)wfEnumBookingSources.wfBookingSourceCombine + " AND BookingID=" + lSourceID + " AND BookingDate=" + orsDB.get_Item("BookingDate").dtValue.gs2Sql() + " AND (InvoicedExternal-PayedExternal)=" + (orsDB.get_Item("PayedExternal").cValue - orsDB.get_Item("InvoicedExternal").cValue).gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
 
                 if (lBookingSubID == 0)
                 {
@@ -1285,7 +1285,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
         {
             Recordset orsDB;
             string sSQL;
-            orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "SupplierID, CurrUnit, OpenItemNr, SumPayed, SumInvoiced, SumCashDiscount, SumPayedInternal, SumInvoicedInternal, SumCashDiscountInternal", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfSQLDB);
+            orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "SupplierID, CurrUnit, OpenItemNr, SumPayed, SumInvoiced, SumCashDiscount, SumPayedInternal, SumInvoicedInternal, SumCashDiscountInternal", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfDataSourceData);
 
             if (orsDB.EOF)
             {
@@ -1378,7 +1378,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                 return false;
             }
 
-            orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID,BookingID,BookingSource,BookingDate,InvoicedExternal,PayedExternal", "tdOpenItemsCredSub", "OpenItemSubID=" + lOpenItemSubID, "", "", wfEnumDataSources.wfSQLDB);
+            orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID,BookingID,BookingSource,BookingDate,InvoicedExternal,PayedExternal", "tdOpenItemsCredSub", "OpenItemSubID=" + lOpenItemSubID, "", "", wfEnumDataSources.wfDataSourceData);
 
             if (orsDB.EOF)
             {
@@ -1438,7 +1438,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             }
             else if (lBookingSource == 1)
             {
-                FastRecordset orsBP = DataMethods.gfrsGetFastRecordset(oClientInfo, "ReferenceEntityID,ReferenceRecordID", "tdBookingSessionPos", "PosID=" + lBookingID, "", "", wfEnumDataSources.wfSQLDB);
+                FastRecordset orsBP = DataMethods.gfrsGetFastRecordset(oClientInfo, "ReferenceEntityID,ReferenceRecordID", "tdBookingSessionPos", "PosID=" + lBookingID, "", "", wfEnumDataSources.wfDataSourceData);
                 if (!orsBP.EOF)
                 {
                     if (orsBP[0].lValue == 4000)

@@ -197,7 +197,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 					+ " AND BookingSource=" + oOpenItem.lBookingSource.ToString();
 
 				rs = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID, CurrUnit, BookingID, HasSumCashDiscountable, SumInvoicedCashDiscountable", "tdOpenItemsDebtMain"
-					, sSql, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+					, sSql, "", "", wfEnumDataSources.wfDataSourceData);
 				// Manual items with booking source 0 are also matched by number and customer. This
 				// lets a later booking attach to an item created without a booking ID.
 				if (rs.EOF && lRefOpenItemID == 0 && oOpenItem.lBookingSource == 0)
@@ -207,7 +207,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 						+ " AND BookingSource=0"
 						+ " AND CustomerID=" + oOpenItem.lAccountID;
 					rs = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID, CurrUnit, BookingID, HasSumCashDiscountable, SumInvoicedCashDiscountable"
-						, "tdOpenItemsDebtMain", sSql, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+						, "tdOpenItemsDebtMain", sSql, "", "", wfEnumDataSources.wfDataSourceData);
 				}
 				if (rs.EOF)
 				{
@@ -228,7 +228,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 						// The sales order rate is read from the booking ID of the existing item,
 						// not from the incoming booking.
 						rs = DataMethods.grsGetDBRecordset(oClientInfo, "CurrRate", "tdSalesOrders"
-							, "OrderID=" + rs.get_Fields("BookingID").lValue, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+							, "OrderID=" + rs.get_Fields("BookingID").lValue, "", "", wfEnumDataSources.wfDataSourceData);
 						if (!rs.EOF)
 							if (DataTypeFunctions.IsNumeric(rs.get_Fields("CurrRate").Value))
 								dCurrRate = rs.get_Fields("CurrRate").dValue;
@@ -291,7 +291,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 								rs = DataMethods.grsGetDBRecordset(oClientInfo
 									, "InitialDate,SumInvoiced,SumInvoicedInternal"
 									, "tdOpenItemsDebtMain", "OpenItemID=" + lOpenItemID
-									, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+									, "", "", wfEnumDataSources.wfDataSourceData);
 								if (!rs.EOF)
 								{
 									cInvoicedInternalOfOrder = 0;
@@ -434,7 +434,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			QueryParams oParams = new QueryParams("OpenItemID", lOpenItemID);
 			if (DataMethods.gbDBExistsPQ(oClientInfo, "OpenItemID", "tdOpenItemsDebtSub"
 				, sWhere.gsClauseAnd("ISNULL(HasSumCashDiscountable,0)=0")
-				, oParams, wfEnumDataSources.wfDBDataSourceNoEditions))
+				, oParams, wfEnumDataSources.wfDataSourceData))
 			{
 				lHasSumCashDiscountable = 0;
 				cSumInvoicedCashDiscountable = 0;
@@ -445,7 +445,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				cSumInvoicedCashDiscountable = DataMethods.gcGetDBValuePQ(oClientInfo
 					, "SUM(SumInvoicedCashDiscountable)"
 					, "tdOpenItemsDebtSub", sWhere
-					, oParams, 0, wfEnumDataSources.wfDBDataSourceNoEditions);
+					, oParams, 0, wfEnumDataSources.wfDataSourceData);
 			}
 		}
 
@@ -557,7 +557,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 							"*", "tdDebitAdviceBatchPos",
 							"ProcessFlag=" + (int)wfEnumDebitAdviceBatchProcessFlags.wfDebitAdviceBatchDone
 							+ " AND OpenItemID=" + lOpenItemID, 
-							wfEnumDataSources.wfDBDataSourceNoEditions);
+							wfEnumDataSources.wfDataSourceData);
 						if (bExistsBatch)	// open item will be modifyied
 							DataMethods.glDBUpdate(oClientInfo, "tdDebitAdviceBatchPos", "OpenItemChanged=-1"
 								, "OpenItemID=" + lOpenItemID.ToString());
@@ -756,7 +756,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 						if (lOpenItemID != 0)
 							sError += ", " + oClientInfo.gsTranslate("OP-Nr.") + " " + DataMethods.gsGetDBValue(oClientInfo
 								, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + lOpenItemID
-								, "", wfEnumDataSources.wfDBDataSourceNoEditions) + ")";
+								, "", wfEnumDataSources.wfDataSourceData) + ")";
 						sError += ")";
 						oClientInfo.oErrors.bAdd(sError);
 						oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
@@ -901,7 +901,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			try
 			{
 				sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdOpenItemsDebtMain"
-					, "OpenItemID=" + lOpenItemID.ToString(), "", wfEnumDataSources.wfDBDataSourceNoEditions);
+					, "OpenItemID=" + lOpenItemID.ToString(), "", wfEnumDataSources.wfDataSourceData);
 				// home currency:
 				sPeriodCurrUnit = oClientInfo.gsCurrUnitInternal(Period.glDate2Period(oClientInfo, dtBookingDate));
 
@@ -999,7 +999,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 					rs = DataMethods.grsGetDBRecordset(oClientInfo
 						, "InitialDate,SumInvoiced,SumInvoicedInternal"
 						, "tdOpenItemsDebtMain", "OpenItemID=" + lOpenItemID
-						, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+						, "", "", wfEnumDataSources.wfDataSourceData);
 					if (!rs.EOF)
 					{
 						cInvoicedInternalOfOrder = 0;
@@ -1078,7 +1078,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 						Recordset rsCurr = DataMethods.grsGetDBRecordset(oClientInfo
 							, "InitialDate,SumInvoiced,SumInvoicedInternal"
 							, "tdOpenItemsDebtMain", "OpenItemID=" + lOpenItemID
-							, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+							, "", "", wfEnumDataSources.wfDataSourceData);
 						if (!rsCurr.EOF)
 						{
 							cCancellingInternal = 0;
@@ -1189,7 +1189,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 
 				//signal event OpenItemDebtRemain if an OpenItem is not volkommensaldiert and there was NO notaccountable
 				int lVATNotDue = DataMethods.glGetDBValue(oClientInfo, "VATNotDue", "tdOpenItemsDebtMain"
-					, "OpenItemID=" + lOpenItemID, 0, wfEnumDataSources.wfDBDataSourceNoEditions);
+					, "OpenItemID=" + lOpenItemID, 0, wfEnumDataSources.wfDataSourceData);
 				// The remain workflow event is raised only for open items from prepayment
 				// invoices.
 				if (lVATNotDue == (int)wfEnumArvOpenItemsDebtVATNotDue.Prepayment)
@@ -1201,7 +1201,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 					int lSalesOrderID = 0;
 					Recordset rsCustomer = DataMethods.grsGetDBRecordset(oClientInfo,
 						"CustomerID, RepresentativeID, BookingSource, BookingID, ReminderLevel", "tdOpenItemsDebtMain",
-						"OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+						"OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfDataSourceData);
 					if (!rsCustomer.EOF)
 					{
 						lCustomerID = rsCustomer.get_Item("CustomerID").lValue;
@@ -1209,11 +1209,11 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 						lSalesOrderID = mlGetInitialSalesOrderID(oClientInfo, rsCustomer.get_Item("BookingSource").lValue
 							, rsCustomer.get_Item("BookingID").lValue);
 						sUserName = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdSalesOrders",
-							"OrderID=" + lSalesOrderID, "", wfEnumDataSources.wfDBDataSourceNoEditions);
+							"OrderID=" + lSalesOrderID, "", wfEnumDataSources.wfDataSourceData);
 					}
 					string sCustomerGroup = DataMethods.gsGetDBValue(oClientInfo,
 						"CustomerGroup", "tdCustomers", "CustomerID=" + lCustomerID,
-						"", wfEnumDataSources.wfDBDataSourceNoEditions);
+						"", wfEnumDataSources.wfDataSourceData);
 
 					oResult.set_Prop("CustomerID", lCustomerID);
 					oResult.set_Prop("CustomerGroup", sCustomerGroup);
@@ -1255,12 +1255,12 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			string sSql = "CustomerID, CurrUnit, OpenItemNr, VATNotDue"
 				;
 			rsTarget = DataMethods.grsGetDBRecordset(oClientInfo, sSql, "tdOpenItemsDebtMain"
-				, "OpenItemID=" + lTargetID, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+				, "OpenItemID=" + lTargetID, "", "", wfEnumDataSources.wfDataSourceData);
 			sSql = "CustomerID, CurrUnit, OpenItemNr, VATNotDue,SumPayed"
 				+ ", SumInvoiced, SumCashDiscount, SumPayedInternal, SumInvoicedInternal, SumCashDiscountInternal"
 				+ ", Completed";
 			rsSource = DataMethods.grsGetDBRecordset(oClientInfo, sSql, "tdOpenItemsDebtMain"
-				, "OpenItemID=" + lSourceID, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+				, "OpenItemID=" + lSourceID, "", "", wfEnumDataSources.wfDataSourceData);
 			if (rsSource.EOF || rsTarget.EOF)
 			{
 				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Laden der OP-Informationen."));
@@ -1485,7 +1485,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			}
 
 			Recordset rs;
-			rs = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID,BookingID,BookingSource,BookingDate,InvoicedExternal,PayedExternal", "tdOpenItemsDebtSub", "OpenItemSubID=" + lSubID, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+			rs = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID,BookingID,BookingSource,BookingDate,InvoicedExternal,PayedExternal", "tdOpenItemsDebtSub", "OpenItemSubID=" + lSubID, "", "", wfEnumDataSources.wfDataSourceData);
 			if (rs.EOF)
 			{
 				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Lesen der zu löschenden Buchung."));
@@ -1511,7 +1511,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 					+ " AND BookingDate=" + rs.get_Item("BookingDate").dtValue.gs2Sql()
 					+ " AND (InvoicedExternal-PayedExternal)="
 					+ (rs.get_Item("PayedExternal").cValue -
-						rs.get_Item("InvoicedExternal").cValue).gs2Sql(), 0, wfEnumDataSources.wfDBDataSourceNoEditions);
+						rs.get_Item("InvoicedExternal").cValue).gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
 			if (lOpenItemSubIDTarget == 0)
 			{
 				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Ermitteln der Gegenbuchung."));
@@ -1606,7 +1606,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				+ ", SumInvoiced, SumCashDiscount, SumPayedInternal, SumInvoicedInternal, SumCashDiscountInternal"
 				+ ", Completed";
 			rs = DataMethods.grsGetDBRecordset(oClientInfo, sSql, "tdOpenItemsDebtMain"
-				, "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+				, "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfDataSourceData);
 			if (rs.EOF)
 			{
 				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Laden der OP-Informationen."));
@@ -1709,7 +1709,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			}
 
 			Recordset rs;
-			rs = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID,BookingID,BookingSource,BookingDate,InvoicedExternal,PayedExternal", "tdOpenItemsDebtSub", "OpenItemSubID=" + lSubID, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+			rs = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID,BookingID,BookingSource,BookingDate,InvoicedExternal,PayedExternal", "tdOpenItemsDebtSub", "OpenItemSubID=" + lSubID, "", "", wfEnumDataSources.wfDataSourceData);
 			if (rs.EOF)
 			{
 				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Lesen der zu löschenden Buchung."));
@@ -1762,7 +1762,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 		{
 			string sBehaviorString = "";
 			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "CustomerID, DueDate, DueDateCashDiscount2, DueDateCashDiscount1, ReminderLevel"
-				, "tdOpenItemsDebtMain", "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+				, "tdOpenItemsDebtMain", "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfDataSourceData);
 			if (rs.EOF) return;
 
 			// ermitteln des PaymentBehavior
@@ -1793,14 +1793,14 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			{
 				// wir holen die wenigste aufsummierte Mahnstufe (bis zur aktuellen Mahnstufe), welche größer als 0 ist
 				int lLevel = DataMethods.glGetDBValue(oClientInfo, "LevelNumber", "tdReminderLevels"
-					, "LevelID=" + rs.get_Item("ReminderLevel").lValue, 0, wfEnumDataSources.wfDBDataSourceNoEditions);
+					, "LevelID=" + rs.get_Item("ReminderLevel").lValue, 0, wfEnumDataSources.wfDataSourceData);
 				int lCondition = DataMethods.glGetDBValue(oClientInfo, "ReminderCondition", "tdReminderLevels"
-					, "LevelID=" + rs.get_Item("ReminderLevel").lValue, 0, wfEnumDataSources.wfDBDataSourceNoEditions);
+					, "LevelID=" + rs.get_Item("ReminderLevel").lValue, 0, wfEnumDataSources.wfDataSourceData);
 
 				// The level number is used only if a higher level exists under the same reminder
 				// condition. Otherwise the highest level is recorded as !.
 				string sWhere = "LevelNumber>" + lLevel + " AND ReminderCondition=" + lCondition;
-				if (DataMethods.gbDBExists(oClientInfo, "LevelNumber", "tdReminderLevels", sWhere, wfEnumDataSources.wfDBDataSourceNoEditions))
+				if (DataMethods.gbDBExists(oClientInfo, "LevelNumber", "tdReminderLevels", sWhere, wfEnumDataSources.wfDataSourceData))
 					sBehaviorString = DataTypeFunctions.gsCStr(lLevel);
 				else
 				{
@@ -1810,7 +1810,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			}
 
 			string sBehavior = DataMethods.gsGetDBValue(oClientInfo, "PaymentBehavior", "tdCustomers"
-				, "CustomerID=" + rs.get_Item("CustomerID").lValue, "", wfEnumDataSources.wfDBDataSourceNoEditions);
+				, "CustomerID=" + rs.get_Item("CustomerID").lValue, "", wfEnumDataSources.wfDataSourceData);
 			sBehavior = StringFunctions.Right(sBehavior + sBehaviorString, 10);
 
 			DataMethods2.glDBUpdate(oClientInfo, "tdCustomers"
@@ -1839,7 +1839,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			{
 				FastRecordset rsPos = DataMethods.gfrsGetFastRecordset(oClientInfo
 					, "ReferenceEntityID,ReferenceRecordID", "tdBookingSessionPos", "PosID=" + lBookingID
-					, "", "", wfEnumDataSources.wfDBDataSourceNoEditions);
+					, "", "", wfEnumDataSources.wfDataSourceData);
 				if (!rsPos.EOF) {
 					if (rsPos[0].lValue == (int)wfEnumArticleEntityTypes.wfDBArticleEntitySalesOrders)
 						return rsPos[1].lValue;

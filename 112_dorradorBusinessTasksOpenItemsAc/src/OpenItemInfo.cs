@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             // The main record is loaded with all columns, so the dynamic member carries every
             // column under its field name.
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdOpenItemsDebtMain",
-                "OpenItemID="+lOpenItemID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                "OpenItemID="+lOpenItemID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // An unknown ID leaves the member empty and returns false; the kind flags have still
             // been changed.
@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             this.moClientInfo = oClientInfo;
 
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdOpenItemsImpAcMain",
-                "OpenItemID=" + lOpenItemID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                "OpenItemID=" + lOpenItemID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rs.EOF)
                 return false;
@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             this.bAccount = false;
 
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdOpenItemsCredMain",
-                "OpenItemID=" + lOpenItemID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                "OpenItemID=" + lOpenItemID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rs.EOF)
                 return false;
@@ -244,7 +244,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             if (sCollectionType.bIsNotNullOrEmpty())
             {
                 string sCurrSign = DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies",
-                    "CurrUnit=" + sCurrUnit.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                    "CurrUnit=" + sCurrUnit.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // Übersetzen
                 string sTage = Dictionary.gsTranslate(oClientInfo, "Tage");
@@ -258,7 +258,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                 string sText = dorrador.Sys.Main.GeneralProperties.gsGetGeneralProperty(oClientInfo, "Sales_PaymentText", "");
 
                 string sPaymentDesc = DataMethods.gsGetDBValue(oClientInfo, "CollectionTypeDesc", "tdCollectionTypes", "CollectionTypeID=" + sCollectionType.gs2Sql(), "",
-                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (!String.IsNullOrEmpty(sText))
                 {

@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                 "os.OpenItemSubID",
                 "tdOpenItemsDebtSub os INNER JOIN tdOpenItemsDebtMain om ON os.OpenItemID=om.OpenItemID",
                 sFilter, "", "om.OpenItemID",
-                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!frs.EOF)
             {
@@ -102,7 +102,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                                                         "tdOpenItemsDebtSub os " +
                                                         " INNER JOIN tdOpenItemsDebtMain om ON os.OpenItemID=om.OpenItemID ",
                                                         "os.OpenItemSubID=" + lOpenItemSubID.ToString(), "", "",
-                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rs.EOF)
                 return true;
@@ -152,12 +152,12 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                 // In tdOpenItemsDebtPaymentTax wird dann der Betrag und die Steuer für Personenkonto eingetragen.
 
                 bool bIsBookingSplit = DataMethods.gbGetDBValue(oClientInfo, "BookingSplitNet", "tdBookingSessionPos",
-                    "PosID=" + lSessionPosID.ToString(), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                    "PosID=" + lSessionPosID.ToString(), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // One row per tax key, with the summed internal booking amount of that session
                 // position.
                 rs = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(BookingAmountInternal) AS PaymentAmount,TaxKey", "tdBookingSessionPosSplit",
-                    "SessionPosID=" + lSessionPosID.ToString(), "TaxKey", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                    "SessionPosID=" + lSessionPosID.ToString(), "TaxKey", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // Durch alle Steuerschlüssel gesamer PZE durchlaufen
                 while (!rs.EOF)

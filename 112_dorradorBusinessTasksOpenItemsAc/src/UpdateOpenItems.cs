@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             sFilter = sFilter.gsClauseAnd("s.CashDiscount<>0");
 
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sSource, sFilter,
-                "", "m.OpenItemID", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                "", "m.OpenItemID", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Debit
             while (!rs.EOF)
@@ -96,7 +96,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             sSource = "tdOpenItemsCredMain m INNER JOIN tdOpenItemsCredSub s ON m.OpenItemID=s.OpenItemID";
 
             rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sSource, sFilter,
-                "", "m.OpenItemID", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.Database);
+                "", "m.OpenItemID", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rs.EOF)
             {

@@ -61,7 +61,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 				sOrderClause,
 				"",
 				"tdPPSOrderWorkplans.StartDate",
-				Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+				Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			Sys.Tools.Collection collIDs = new Sys.Tools.Collection();
 
@@ -100,12 +100,12 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
 			// The row can be expanded whenever any order names it as parent, regardless of the
 			// division, state or date filters.
-			bool bHasSubRows = Sys.Data.DataMethods.gbDBExists(oClientInfo, "PPSOrderID", "tdPPSOrders", "ParentPPSOrderID=" + lRowID.ToString(), Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+			bool bHasSubRows = Sys.Data.DataMethods.gbDBExists(oClientInfo, "PPSOrderID", "tdPPSOrders", "ParentPPSOrderID=" + lRowID.ToString(), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-			int lParentRowID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ParentPPSOrderID", "tdPPSOrders", "PPSOrderID=" + lRowID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
-			int lMainRowID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "MainPPSOrderID", "tdPPSOrders", "PPSOrderID=" + lRowID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+			int lParentRowID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ParentPPSOrderID", "tdPPSOrders", "PPSOrderID=" + lRowID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			int lMainRowID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "MainPPSOrderID", "tdPPSOrders", "PPSOrderID=" + lRowID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-			string sRowDesc = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PPSOrderNumber", "tdPPSOrders", "PPSOrderID=" + lRowID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+			string sRowDesc = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PPSOrderNumber", "tdPPSOrders", "PPSOrderID=" + lRowID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             
 			oRowParams.sRowID = sRowID;
 			oRowParams.sRowDesc = sRowDesc;
@@ -124,11 +124,11 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			BarParameters oBarParams = new BarParameters();
 
 			int lBarID = Sys.Tools.DataTypeFunctions.glCInt(sBarID);
-			string sPPSOrderNumber = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PPSOrderNumber", "tdPPSOrders", "PPSOrderID=" + lBarID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+			string sPPSOrderNumber = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PPSOrderNumber", "tdPPSOrders", "PPSOrderID=" + lBarID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// The bar spans all workplans of the order; with no workplans both ends fall back to
 			// DateTime(0).
-			System.DateTime dtStartDate = Sys.Data.DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lBarID.ToString(), new System.DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
-			System.DateTime dtEndDate = Sys.Data.DataMethods.gdtGetDBValue(oClientInfo, "MAX(EndDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lBarID.ToString(), new System.DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+			System.DateTime dtStartDate = Sys.Data.DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lBarID.ToString(), new System.DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			System.DateTime dtEndDate = Sys.Data.DataMethods.gdtGetDBValue(oClientInfo, "MAX(EndDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lBarID.ToString(), new System.DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			decimal cCompletingValue = mcGetPPSOrderCompleteness(oClientInfo, lBarID);
 
@@ -157,19 +157,19 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			Sys.Data.Recordset recPos = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, 
 				"pop.PPSOrderPosID,powp.Duration,pop.ComponentPosTypeID,pop.PosQuantity,pop.PPSSubOrderID",
 				"tdPPSOrderPositions pop LEFT JOIN tdPPSOrderWorkplanPositions powp ON pop.PPSOrderPosID=powp.PPSOrderPosID", 
-				"pop.PPSOrderID=" + lPPSOrderID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+				"pop.PPSOrderID=" + lPPSOrderID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			decimal cValue = 0;
 			// Total planned seconds over all workplan positions of the order, used as the
 			// denominator for duration shares.
-			int lTotalSeconds = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "SUM(Duration)", "tdPPSOrderWorkplanPositions", "PPSOrderPosID IN (SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=" + lPPSOrderID.ToString() + ")", 0, Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+			int lTotalSeconds = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "SUM(Duration)", "tdPPSOrderWorkplanPositions", "PPSOrderPosID IN (SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=" + lPPSOrderID.ToString() + ")", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!recPos.EOF)
 			{
 				// Example: 1800 booked seconds on a position planned at 3600 out of 7200 total
 				// gives 1800/3600 * 3600/7200 = 0.25.
 				if (recPos["ComponentPosTypeID"].lValue == 3)
 				{
-					decimal cSeconds = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseTimeValue)", "tdPPSJournalTimes", "PPSOrderPosID=" + recPos["PPSOrderPosID"].lValue.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+					decimal cSeconds = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseTimeValue)", "tdPPSJournalTimes", "PPSOrderPosID=" + recPos["PPSOrderPosID"].lValue.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					
 					// Positions without a planned duration, including those missing from the left
 					// join, add nothing.
@@ -178,7 +178,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 				}
 				else if (recPos["ComponentPosTypeID"].lValue == 2)
 				{
-					decimal cPos = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(State4)", "tdPPSOrderPosStates", "PPSOrderPosID=" + recPos["PPSOrderPosID"].lValue.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+					decimal cPos = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(State4)", "tdPPSOrderPosStates", "PPSOrderPosID=" + recPos["PPSOrderPosID"].lValue.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					// Example: 5 of 10 pieces reported with no duration among 4 records gives 5/10
 					// * 1/4 = 0.125.
 					if (recPos["Duration"].cValue > 0)

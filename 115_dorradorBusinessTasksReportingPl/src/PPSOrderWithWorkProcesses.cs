@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			{
 				int lParentPPSOrderID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PPSSubOrderID", "tdPPSOrderPositions", 
 					"PPSOrderPosID=" + Sys.Tools.DataTypeFunctions.glCInt(sParentRowID).ToString(), 
-					0,Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+					0,Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				if(lParentPPSOrderID != 0)
 				{
@@ -56,7 +56,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 				sOrderPositionClause,
 				"",
 				"pop.OrderPosIndex ASC",
-				Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+				Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			while(!recOrderPositions.EOF)
 			{
@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			Sys.Data.Recordset recPPSOrderPositions = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*",
 				"tdPPSOrderPositions",
 				"PPSOrderPosID=" + Sys.Tools.DataTypeFunctions.glCInt(sRowID).ToString(), "", "",
-				Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+				Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// The row is expandable if it has child positions of type 1 or 3, or if it refers to a
 			// sub-order.
@@ -86,7 +86,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 				Sys.Data.DataMethods.gbDBExists(oClientInfo, "*", 
 				"tdPPSOrderPositions",
 				"ComponentPosTypeID IN (1,3) AND ParentPosID=" + Sys.Tools.DataTypeFunctions.glCInt(sRowID).ToString(), 
-				Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+				Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			if(recPPSOrderPositions["PPSSubOrderID"].lValue == 0)
 			{
@@ -126,14 +126,14 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
 			int lPPSOrderID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PPSSubOrderID", "tdPPSOrderPositions",
 				"PPSOrderPosID=" + Sys.Tools.DataTypeFunctions.glCInt(sRowID).ToString(),
-				0,Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+				0,Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if(lPPSOrderID == 0)
 			{
 				Sys.Data.Recordset recPPSOrderPositions = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "PPSOrderWorkplanPosID",
 					"tdPPSOrderWorkplanPositions",
 					Sys.Data.DataTools.gsClauseAnd(sWhereClause, "PPSOrderPosID=" + Sys.Tools.DataTypeFunctions.glCInt(sRowID).ToString())
-					, "", "StartDate ASC",Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+					, "", "StartDate ASC",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				while(!recPPSOrderPositions.EOF)
 				{
@@ -148,7 +148,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 				Sys.Data.Recordset recPPSOrderWorkplans = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "PPSOrderWorkplanID",
 					"tdPPSOrderWorkplans",
 					Sys.Data.DataTools.gsClauseAnd(sWhereClause, "PPSOrderID=" + lPPSOrderID.ToString())
-					, "", "StartDate ASC", Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+					, "", "StartDate ASC", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				while(!recPPSOrderWorkplans.EOF)
 				{
@@ -172,7 +172,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 				recPPSOrders = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*",
 					"tdPPSOrderWorkplans",
 					"PPSOrderWorkplanID=" + Sys.Tools.DataTypeFunctions.glCInt( sBarID.Substring(2) ).ToString(), 
-					"", "", Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+					"", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				// A "PO" bar shows the completeness of the whole sub-order, not of the single
 				// workplan.
@@ -181,7 +181,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                 oBarParams.dtStartDate = recPPSOrders["StartDate"].dtValue;
 				oBarParams.sBarDesc = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "DescriptionText", "tdPPSOrders",
 					"PPSOrderID=" + recPPSOrders["PPSOrderID"].lValue.ToString(),
-					"",Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+					"",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				oBarParams.sBarID = sBarID;
 				oBarParams.sEntity = "PPSOrders";
 				oBarParams.sEntityRecordID = recPPSOrders["PPSOrderID"].sValue;
@@ -192,7 +192,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 				recPPSOrders = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "owp.*,pop.ReferenceKeyID,pop.DescriptionText",
 					"tdPPSOrderWorkplanPositions owp INNER JOIN tdPPSOrderPositions pop ON owp.PPSOrderPosID=pop.PPSOrderPosID",
 					"PPSOrderWorkplanPosID=" + Sys.Tools.DataTypeFunctions.glCInt( sBarID.Substring(2) ).ToString(), 
-					"", "", Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+					"", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				oBarParams.cCompletingValue = mcGetWorkProcessCompletness(oClientInfo, recPPSOrders["PPSOrderPosID"].lValue);
                 oBarParams.dtEndDate = recPPSOrders["EndDate"].dtValue;
@@ -216,7 +216,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 		private int mlGetMainPosID(Sys.Data.ClientInfo oClientInfo, int lPosID)
 		{
 			int lMainPosID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ParentPosID", "tdPPSOrderPositions", "PPSOrderPosID=" + lPosID.ToString(), 
-				0, Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+				0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if(lMainPosID == 0) return lPosID;
 			else return mlGetMainPosID(oClientInfo, lMainPosID);
@@ -250,17 +250,17 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			Sys.Data.Recordset recPos = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, 
 				"pop.PPSOrderPosID,powp.Duration,pop.ComponentPosTypeID,pop.PosQuantity,pop.PPSSubOrderID",
 				"tdPPSOrderPositions pop LEFT JOIN tdPPSOrderWorkplanPositions powp ON pop.PPSOrderPosID=powp.PPSOrderPosID", 
-				"pop.PPSOrderID=" + lPPSOrderID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+				"pop.PPSOrderID=" + lPPSOrderID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-			System.DateTime dtMinDate = Sys.Data.DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lPPSOrderID.ToString(), new System.DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
-			System.DateTime dtMaxDate = Sys.Data.DataMethods.gdtGetDBValue(oClientInfo, "MAX(EndDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lPPSOrderID.ToString(), new System.DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+			System.DateTime dtMinDate = Sys.Data.DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lPPSOrderID.ToString(), new System.DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			System.DateTime dtMaxDate = Sys.Data.DataMethods.gdtGetDBValue(oClientInfo, "MAX(EndDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lPPSOrderID.ToString(), new System.DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			TimeSpan tsOrder = dtMaxDate - dtMinDate;
 			while (!recPos.EOF)
 			{
 				if (recPos["ComponentPosTypeID"].lValue == 3)
 				{
-					decimal cSeconds = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseTimeValue)", "tdPPSJournalTimes", "PPSOrderPosID=" + recPos["PPSOrderPosID"].lValue.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+					decimal cSeconds = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseTimeValue)", "tdPPSJournalTimes", "PPSOrderPosID=" + recPos["PPSOrderPosID"].lValue.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					// A zero or negative span skips type 3 positions so no division by zero
 					// occurs; the type 2 branch below does not check the span.
 					if (recPos["Duration"].cValue > 0 && tsOrder.TotalSeconds > 0)
@@ -268,7 +268,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 				}
 				else if (recPos["ComponentPosTypeID"].lValue == 2)
 				{
-					decimal cPos = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(State4)", "tdPPSOrderPosStates", "PPSOrderPosID=" + recPos["PPSOrderPosID"].lValue.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+					decimal cPos = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(State4)", "tdPPSOrderPosStates", "PPSOrderPosID=" + recPos["PPSOrderPosID"].lValue.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (recPos["Duration"].cValue > 0)
 						cValue += Sys.Tools.DataTypeFunctions.gcCCur(cPos / recPos["PosQuantity"].cValue * (recPos["Duration"].cValue / (decimal)tsOrder.TotalSeconds));
 					else
@@ -282,8 +282,8 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
 					// This reuses dtMinDate and dtMaxDate, but tsOrder was already computed, so
 					// the order span stays fixed.
-					dtMinDate = Sys.Data.DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + recPos["PPSSubOrderID"].lValue.ToString(), new System.DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
-					dtMaxDate = Sys.Data.DataMethods.gdtGetDBValue(oClientInfo, "MAX(EndDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + recPos["PPSSubOrderID"].lValue.ToString(), new System.DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+					dtMinDate = Sys.Data.DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + recPos["PPSSubOrderID"].lValue.ToString(), new System.DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					dtMaxDate = Sys.Data.DataMethods.gdtGetDBValue(oClientInfo, "MAX(EndDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + recPos["PPSSubOrderID"].lValue.ToString(), new System.DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					TimeSpan tsOrderPos = dtMaxDate - dtMinDate;
 					// Example: a sub-order 50% done spanning 2 of the order's 10 days adds 0.5 *
@@ -308,8 +308,8 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 		{
 			decimal cValue = 0;
 
-			decimal cSeconds = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseTimeValue)", "tdPPSJournalTimes", "PPSOrderPosID=" + lPPSOrderPosID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
-			decimal cDuration = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(Duration)", "tdPPSOrderWorkplanPositions", "PPSOrderPosID=" + lPPSOrderPosID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.ToConnectionString);
+			decimal cSeconds = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseTimeValue)", "tdPPSJournalTimes", "PPSOrderPosID=" + lPPSOrderPosID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			decimal cDuration = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(Duration)", "tdPPSOrderWorkplanPositions", "PPSOrderPosID=" + lPPSOrderPosID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			// With zero planned duration the decimal division throws; the empty catch leaves the
 			// value at 0.

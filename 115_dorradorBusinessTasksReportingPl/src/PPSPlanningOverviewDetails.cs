@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
                 // DISTINCT keeps each order to a single row, even though it has many allocation
                 // entries in the temp table.
-                oRS = grsGetDBRecordset(oClientInfo, "DISTINCT PPSOrderID", TEMPTABLE, sWhere, "", "", PublicEnums.wfEnumDataSources.TempData);
+                oRS = grsGetDBRecordset(oClientInfo, "DISTINCT PPSOrderID", TEMPTABLE, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!oRS.EOF)
                 {
                     // Row IDs have the form "<type>-<ID>". goGetRowParams, goGetBarIDs and the
@@ -64,7 +64,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                 sWhere = gsClauseAnd(sWhere, "AllocTo>=" + gsDateTime2Sql(dtStartDate));
                 sWhere = gsClauseAnd(sWhere, "PPSOrderID=" + glCInt(Split(sParentRowID, DELIMITER)[1]));
 
-                oRS = grsGetDBRecordset(oClientInfo, "DISTINCT PPSOrderPosID", TEMPTABLE, sWhere, "", "", PublicEnums.wfEnumDataSources.TempData);
+                oRS = grsGetDBRecordset(oClientInfo, "DISTINCT PPSOrderPosID", TEMPTABLE, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!oRS.EOF)
                 {
                     oRows.Add("POP" + DELIMITER + Convert.ToString(oRS["PPSOrderPosID"].lValue), "");
@@ -73,7 +73,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
                 // Allocations that have no order position (PPSOrderPosID=0) become their own rows
                 // under the order, keyed by AllocationPlanID instead of a position.
-                oRS = grsGetDBRecordset(oClientInfo, "DISTINCT AllocationPlanID", TEMPTABLE, gsClauseAnd(sWhere, "PPSOrderPosID=0"), "", "", PublicEnums.wfEnumDataSources.TempData);
+                oRS = grsGetDBRecordset(oClientInfo, "DISTINCT AllocationPlanID", TEMPTABLE, gsClauseAnd(sWhere, "PPSOrderPosID=0"), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!oRS.EOF)
                 {
                     oRows.Add("ALLOC" + DELIMITER + Convert.ToString(oRS["AllocationPlanID"].lValue), "");
@@ -148,11 +148,11 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                     break;
                 case "pop":
                     sWhere = gsClauseAnd(sWhere, "PPSOrderPosID=" + glCInt(sID));
-                    oRS = grsGetDBRecordset(oClientInfo, "EntryID", TEMPTABLE, sWhere, "", "AllocFrom ASC", PublicEnums.wfEnumDataSources.TempData);
+                    oRS = grsGetDBRecordset(oClientInfo, "EntryID", TEMPTABLE, sWhere, "", "AllocFrom ASC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     break;
                 case "alloc":
                     sWhere = gsClauseAnd(sWhere, "AllocationPlanID=" + glCInt(sID));
-                    oRS = grsGetDBRecordset(oClientInfo, "EntryID", TEMPTABLE, sWhere, "", "AllocFrom ASC", PublicEnums.wfEnumDataSources.TempData);
+                    oRS = grsGetDBRecordset(oClientInfo, "EntryID", TEMPTABLE, sWhere, "", "AllocFrom ASC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     break;
                 // Unknown row types yield null, not an empty collection.
                 default:
@@ -180,7 +180,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                 // The summary bar spans from the earliest start to the latest end of all the
                 // order's temp entries. The user and date filters are not applied here, so the bar
                 // shows the full order even when part of it lies outside the visible range.
-                oRS = grsGetDBRecordset(oClientInfo, "MIN(AllocFrom) as AllocFrom,MAX(AllocTo) as AllocTo", TEMPTABLE, "PPSOrderID=" + lPPSOrderID, "", "", PublicEnums.wfEnumDataSources.TempData);
+                oRS = grsGetDBRecordset(oClientInfo, "MIN(AllocFrom) as AllocFrom,MAX(AllocTo) as AllocTo", TEMPTABLE, "PPSOrderID=" + lPPSOrderID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 oParams.sBarText = gsGetDBValue(oClientInfo, "DescriptionText", "tdPPSOrders", "PPSOrderID=" + lPPSOrderID);
                 oParams.sBarID = sBarID;
                 oParams.sBarDesc = oParams.sBarText;
@@ -198,7 +198,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
             }
             else
             {
-                oRS = grsGetDBRecordset(oClientInfo, "AllocDesc,PPSOrderWorkplanPosID,Utilization,AllocFrom,AllocTo,IsReadOnly,ResourceGroupID,ResourceID", TEMPTABLE, "EntryID=" + glCInt(sBarID), "", "", PublicEnums.wfEnumDataSources.TempData);
+                oRS = grsGetDBRecordset(oClientInfo, "AllocDesc,PPSOrderWorkplanPosID,Utilization,AllocFrom,AllocTo,IsReadOnly,ResourceGroupID,ResourceID", TEMPTABLE, "EntryID=" + glCInt(sBarID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (oRS["PPSOrderWorkplanPosID"].lValue > 0)
                 {
                     oParams.sBarText = gsGetDBValue(oClientInfo, "TimeDesc", "tdComponentTimeTypes ctt INNER JOIN tdPPSOrderWorkplanPositions powp ON ctt.ComponentTimeTypeID=powp.TimeTypeID", "powp.PPSOrderWorkplanPosID=" + oRS["PPSOrderWorkplanPosID"].lValue);
@@ -260,7 +260,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                 // 08:00 dragged to 06:30 gives -5400 s, and every entry below is shifted by that.
                 dDiff = (dtNewStartDate - dtOldStartDate).TotalSeconds;
 
-                Recordset oRS = grsGetDBRecordset(oClientInfo, "AllocFrom,AllocTo,EntryID", TEMPTABLE, "PPSOrderID=" + lPPSOrderID, "", "", PublicEnums.wfEnumDataSources.TempData);
+                Recordset oRS = grsGetDBRecordset(oClientInfo, "AllocFrom,AllocTo,EntryID", TEMPTABLE, "PPSOrderID=" + lPPSOrderID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!oRS.EOF)
                 {
                     DateTime dtNewAllocFrom, dtNewAllocTo;

@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			sWhere = DataTools.gsClauseAnd(sWhere, "tdPPSOrderWorkplans.EndDate>=" + DataTools.gsDate2Sql(dtStartDate));
 			sWhere = DataTools.gsClauseAnd(sWhere, "tdPPSOrderWorkplans.StartDate<=" + DataTools.gsDate2Sql(dtEndDate));
 
-			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "tdPPSOrders.PPSOrderID", "tdPPSOrders  inner join tdPPSOrderWorkplans on tdPPSOrders.PPSOrderID = tdPPSOrderWorkplans.PPSOrderID", sWhere, "", "tdPPSOrderWorkplans.StartDate", PublicEnums.wfEnumDataSources.eds_Main);
+			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "tdPPSOrders.PPSOrderID", "tdPPSOrders  inner join tdPPSOrderWorkplans on tdPPSOrders.PPSOrderID = tdPPSOrderWorkplans.PPSOrderID", sWhere, "", "tdPPSOrderWorkplans.StartDate", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			oColl = new Collection();
 			// An order with several work plans appears once per plan in the join, so duplicates
@@ -111,15 +111,15 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			lPPSOrderID = DataTypeFunctions.glCInt(sRowID);
 
 			//check for childs
-			bHasChildren = DataMethods.gbDBExists(oClientInfo, "PPSOrderID", "tdPPSOrders", "ParentPPSOrderID=" + lPPSOrderID, PublicEnums.wfEnumDataSources.eds_Main);
+			bHasChildren = DataMethods.gbDBExists(oClientInfo, "PPSOrderID", "tdPPSOrders", "ParentPPSOrderID=" + lPPSOrderID, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			//read parent ppsorder id
-			lParentPPSOrderID = DataMethods.glGetDBValue(oClientInfo, "ParentPPSOrderID", "tdPPSOrders", "PPSOrderID=" + lPPSOrderID, 0, PublicEnums.wfEnumDataSources.eds_Main);
+			lParentPPSOrderID = DataMethods.glGetDBValue(oClientInfo, "ParentPPSOrderID", "tdPPSOrders", "PPSOrderID=" + lPPSOrderID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			//read main ppsorder id
-			lMainPPSOrderID = DataMethods.glGetDBValue(oClientInfo, "MainPPSOrderID", "tdPPSOrders", "PPSOrderID=" + lPPSOrderID, 0, PublicEnums.wfEnumDataSources.eds_Main);
+			lMainPPSOrderID = DataMethods.glGetDBValue(oClientInfo, "MainPPSOrderID", "tdPPSOrders", "PPSOrderID=" + lPPSOrderID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-			sPPSOrderNumber = DataMethods.gsGetDBValue(oClientInfo, "PPSOrderNumber", "tdPPSOrders", "PPSOrderID=" + lPPSOrderID, "", PublicEnums.wfEnumDataSources.eds_Main);
+			sPPSOrderNumber = DataMethods.gsGetDBValue(oClientInfo, "PPSOrderNumber", "tdPPSOrders", "PPSOrderID=" + lPPSOrderID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// The parent and main IDs come back as "0" when the database holds none, since the
 			// lookups default to 0.
@@ -146,10 +146,10 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
 			lPPSOrderID = DataTypeFunctions.glCInt(sBarID);
 
-			sPPSOrderNumber = DataMethods.gsGetDBValue(oClientInfo, "PPSOrderNumber", "tdPPSOrders", "PPSOrderID=" + lPPSOrderID, "", PublicEnums.wfEnumDataSources.eds_Main);
+			sPPSOrderNumber = DataMethods.gsGetDBValue(oClientInfo, "PPSOrderNumber", "tdPPSOrders", "PPSOrderID=" + lPPSOrderID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// An order without work plans gets default DateTime values for both ends of its bar.
-			dtStart = DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lPPSOrderID, new DateTime(), PublicEnums.wfEnumDataSources.eds_Main);
-			dtEnd = DataMethods.gdtGetDBValue(oClientInfo, "MAX(EndDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lPPSOrderID, new DateTime(), PublicEnums.wfEnumDataSources.eds_Main);
+			dtStart = DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lPPSOrderID, new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData);
+			dtEnd = DataMethods.gdtGetDBValue(oClientInfo, "MAX(EndDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lPPSOrderID, new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			cCompleteness = mcGetPPSOrderCompleteness(oClientInfo, lPPSOrderID);
 
@@ -180,10 +180,10 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
 			cCompl = 0;
 
-			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "pop.PPSOrderPosID,powp.Duration,pop.ComponentPosTypeID,pop.PosQuantity,pop.PPSSubOrderID", "tdPPSOrderPositions pop LEFT JOIN tdPPSOrderWorkplanPositions powp ON pop.PPSOrderPosID=powp.PPSOrderPosID", "pop.PPSOrderID=" + lPPSOrderID, "", "", PublicEnums.wfEnumDataSources.eds_Main);
+			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "pop.PPSOrderPosID,powp.Duration,pop.ComponentPosTypeID,pop.PosQuantity,pop.PPSSubOrderID", "tdPPSOrderPositions pop LEFT JOIN tdPPSOrderWorkplanPositions powp ON pop.PPSOrderPosID=powp.PPSOrderPosID", "pop.PPSOrderID=" + lPPSOrderID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-			dtStart = DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lPPSOrderID, new DateTime(), PublicEnums.wfEnumDataSources.eds_Main);
-			dtEnd = DataMethods.gdtGetDBValue(oClientInfo, "MAX(EndDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lPPSOrderID, new DateTime(), PublicEnums.wfEnumDataSources.eds_Main);
+			dtStart = DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lPPSOrderID, new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData);
+			dtEnd = DataMethods.gdtGetDBValue(oClientInfo, "MAX(EndDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + lPPSOrderID, new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			TimeSpan oTimeSpan;
 
@@ -198,7 +198,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 				if (oRs["ComponentPosTypeID"].lValue == 3)
 				{
 					// labour
-					cEffTime = DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseTimeValue)", "tdPPSJournalTimes", "PPSOrderPosID=" + oRs["PPSOrderPosID"].lValue, 0, PublicEnums.wfEnumDataSources.eds_Main);
+					cEffTime = DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseTimeValue)", "tdPPSJournalTimes", "PPSOrderPosID=" + oRs["PPSOrderPosID"].lValue, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					// Booked time over planned duration, times planned duration over span; this
 					// reduces to booked time divided by the span.
@@ -208,7 +208,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 				else if (oRs["ComponentPosTypeID"].lValue == 2 )
 				{
 					//material
-					cEffQuantity = DataMethods.gcGetDBValue(oClientInfo, "SUM(State4)", "tdPPSOrderPosStates", "PPSOrderPosID=" + oRs["PPSOrderPosID"].lValue, 0, PublicEnums.wfEnumDataSources.eds_Main);
+					cEffQuantity = DataMethods.gcGetDBValue(oClientInfo, "SUM(State4)", "tdPPSOrderPosStates", "PPSOrderPosID=" + oRs["PPSOrderPosID"].lValue, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					// A material position with no planned duration is weighted by an equal share
 					// of all positions instead, because with zero duration it would contribute
@@ -238,8 +238,8 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 						cSubOrderCompl = 0;
 
 
-					dtSubOrderStart = DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + oRs["PPSSubOrderID"].lValue, new DateTime(), PublicEnums.wfEnumDataSources.eds_Main);
-					dtSubOrderEnd = DataMethods.gdtGetDBValue(oClientInfo, "MAX(EndDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + oRs["PPSSubOrderID"].lValue, new DateTime(), PublicEnums.wfEnumDataSources.eds_Main);
+					dtSubOrderStart = DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + oRs["PPSSubOrderID"].lValue, new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData);
+					dtSubOrderEnd = DataMethods.gdtGetDBValue(oClientInfo, "MAX(EndDate)", "tdPPSOrderWorkplans", "PPSOrderID=" + oRs["PPSSubOrderID"].lValue, new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					oSubTimeSpan = dtSubOrderEnd - dtSubOrderStart;
 

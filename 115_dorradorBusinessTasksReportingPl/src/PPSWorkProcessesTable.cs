@@ -39,7 +39,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			sWhere = DataTools.gsClauseAnd(sWhere, "pwpp.EndDate>=" + DataTools.gsDate2Sql(dtStartDate));
 			sWhere = DataTools.gsClauseAnd(sWhere, "pwpp.StartDate<=" + DataTools.gsDate2Sql(dtEndDate));
 
-			oRs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, "", "", PublicEnums.wfEnumDataSources.eds_Main);
+			oRs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			Collection oColl = new Collection();
 			while (!oRs.EOF)
 			{
@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			RowParameters oRP = new RowParameters();
 			oRP.bHasSubRows = false;
 
-			oRP.sRowDesc = DataMethods.gsGetDBValue(oClientInfo, "WorkProcessNumber", "tdWorkProcesses", "WorkProcessID=" + DataTypeFunctions.glCInt(sRowID), "", PublicEnums.wfEnumDataSources.eds_Main);
+			oRP.sRowDesc = DataMethods.gsGetDBValue(oClientInfo, "WorkProcessNumber", "tdWorkProcesses", "WorkProcessID=" + DataTypeFunctions.glCInt(sRowID), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			oRP.sRowID = sRowID;
 			oRP.sMainRowID = "";
 			oRP.sParentRowID = "";
@@ -89,11 +89,11 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			oBP.cCompletingValue = mcGetCompletness( oClientInfo, DataTypeFunctions.glCInt( sBarID ));
 			// Bar dates cover the process across all orders, not only the main order, since this
 			// lookup has no order filter.
-			oBP.dtStartDate = DataMethods.gdtGetDBValue(oClientInfo, "MIN(pwpp.StartDate)", sTables, "pwpp.WorkProcessID=" + DataTypeFunctions.glCInt(sBarID), new DateTime(0), PublicEnums.wfEnumDataSources.eds_Main);
-			oBP.dtEndDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(pwpp.EndDate)", sTables, "pwpp.WorkProcessID=" + DataTypeFunctions.glCInt(sBarID) , new DateTime(0), PublicEnums.wfEnumDataSources.eds_Main);
+			oBP.dtStartDate = DataMethods.gdtGetDBValue(oClientInfo, "MIN(pwpp.StartDate)", sTables, "pwpp.WorkProcessID=" + DataTypeFunctions.glCInt(sBarID), new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
+			oBP.dtEndDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(pwpp.EndDate)", sTables, "pwpp.WorkProcessID=" + DataTypeFunctions.glCInt(sBarID) , new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// Semicolons are turned into commas in the description, so it can never contain a
 			// semicolon.
-			oBP.sBarDesc = StringFunctions.Replace(DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdWorkProcesses", "WorkProcessID=" + DataTypeFunctions.glCInt(sBarID), "", PublicEnums.wfEnumDataSources.eds_Main), ";", ",", false) ;
+			oBP.sBarDesc = StringFunctions.Replace(DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdWorkProcesses", "WorkProcessID=" + DataTypeFunctions.glCInt(sBarID), "", PublicEnums.wfEnumDataSources.wfDataSourceData), ";", ",", false) ;
 			oBP.sBarID = sBarID;
 			oBP.bClipBarText = false;
 			
@@ -118,12 +118,12 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
 			lMainPPSOrderID = ClientValues.glGetClientValue(oClientInfo, "PlanningTable_" + sTableName + "_MainPPSOrderID", 0);
 
-			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "DISTINCT pop.PPSOrderPosID", "tdPPSOrderPosTimes popt INNER JOIN tdPPSOrderPositions pop ON popt.PPSOrderPosID=pop.PPSOrderPosID", "pop.PPSOrderID=" + lMainPPSOrderID + " AND popt.WorkProcessID=" + lWorkProcessID, "", "", PublicEnums.wfEnumDataSources.eds_Main);
+			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "DISTINCT pop.PPSOrderPosID", "tdPPSOrderPosTimes popt INNER JOIN tdPPSOrderPositions pop ON popt.PPSOrderPosID=pop.PPSOrderPosID", "pop.PPSOrderID=" + lMainPPSOrderID + " AND popt.WorkProcessID=" + lWorkProcessID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			while (!oRs.EOF)
 			{
-				cPlanned = cPlanned + DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseTimeValue)", "tdPPSOrderPosTimes", "PPSOrderPosID=" + oRs["PPSOrderPosID"].lValue, 0, PublicEnums.wfEnumDataSources.eds_Main);
-				cEffec = cEffec + DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseTimeValue)", "tdPPSJournalTimes", "PPSOrderPosID=" + oRs["PPSOrderPosID"].lValue, 0, PublicEnums.wfEnumDataSources.eds_Main);
+				cPlanned = cPlanned + DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseTimeValue)", "tdPPSOrderPosTimes", "PPSOrderPosID=" + oRs["PPSOrderPosID"].lValue, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+				cEffec = cEffec + DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseTimeValue)", "tdPPSJournalTimes", "PPSOrderPosID=" + oRs["PPSOrderPosID"].lValue, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
 				oRs.MoveNext();

@@ -98,7 +98,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
             Recordset rsTable;
 
             // The table name is passed through gsStr2Sql before it goes into the filter.
-            rsTable = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsPlanningTables", "TableName=" + DataTools.gsStr2Sql(sTableName), "", "", PublicEnums.wfEnumDataSources.enDSDatabase);
+            rsTable = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsPlanningTables", "TableName=" + DataTools.gsStr2Sql(sTableName), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // An unknown table name gives null, not an exception.
             if (rsTable.EOF) return null;
             // The concrete subclass is created from the component and class name stored in the
@@ -130,7 +130,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
             // RS holen
 
-            rsTable = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsPlanningTables", "TableName=" + DataTools.gsStr2Sql(sTableName), "", "", PublicEnums.wfEnumDataSources.enDSDatabase);
+            rsTable = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsPlanningTables", "TableName=" + DataTools.gsStr2Sql(sTableName), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // If the table row is missing or the members fail to load, bInit stays false.
             if (rsTable.EOF) return false;
 
@@ -1536,7 +1536,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
             // The first four characters of the database value are dropped, and only the rest is
             // read as the week number.
-            sWeek = DataMethods.gsGetDBValue(oClientInfo, "dbo.fnISOWeek(" + DataTools.gsDate2Sql(dtDate) + ")", "tdSalesOrderTypes", "", "", PublicEnums.wfEnumDataSources.enDSMaster);
+            sWeek = DataMethods.gsGetDBValue(oClientInfo, "dbo.fnISOWeek(" + DataTools.gsDate2Sql(dtDate) + ")", "tdSalesOrderTypes", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             sWeek = StringFunctions.Right(sWeek, sWeek.Length - 4);
             ofs.bAppend("<div class=\"divWeekDay\" style=\"top:-2px;left:" + lPos.ToString() + "px;width:" + lWidth.ToString() + "px;");
             // Quarter view writes "KW n" only on the first day of each new week. The other days

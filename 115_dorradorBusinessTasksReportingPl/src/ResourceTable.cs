@@ -36,7 +36,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 				sWhere = DataTools.gsClauseAnd(sWhere, "ResourceGroupID=" + lResourceGroupID);
 			}
 
-			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "ResourceID", "tdResources", sWhere, "", "ResourceDesc", PublicEnums.wfEnumDataSources.eds_Main);
+			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "ResourceID", "tdResources", sWhere, "", "ResourceDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
 			while (!oRs.EOF)
@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			oRP.sEntity = "Resources";
 			oRP.sMainRowID = "";
 			oRP.sParentRowID = "";
-			oRP.sRowDesc = DataMethods.gsGetDBValue(oClientInfo, "ResourceDesc", "tdResources", "ResourceID=" + DataTypeFunctions.glCInt(sRowID), "", PublicEnums.wfEnumDataSources.eds_Main);
+			oRP.sRowDesc = DataMethods.gsGetDBValue(oClientInfo, "ResourceDesc", "tdResources", "ResourceID=" + DataTypeFunctions.glCInt(sRowID), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			return oRP;
 		}
@@ -81,7 +81,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			sWhere = DataTools.gsClauseAnd(sWhere, "ra.AllocFrom<" + DataTools.gsDateTime2Sql(dtEndDate));
 			sWhere = DataTools.gsClauseAnd(sWhere, "ra.AllocTo>" + DataTools.gsDateTime2Sql(dtStartDate));
 
-			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "ra.CalendarID,ra.AllocationID", sTable, sWhere, "", "", PublicEnums.wfEnumDataSources.eds_Main);
+			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "ra.CalendarID,ra.AllocationID", sTable, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			while (!oRs.EOF)
 			{
@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			sWhere = DataTools.gsClauseAnd(sWhere, "ra.CalendarID=" + lCalendarID);
 			sWhere = DataTools.gsClauseAnd(sWhere, "ra.AllocationID=" + lAllocationID);
 
-			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTable, sWhere, "", "", PublicEnums.wfEnumDataSources.eds_Main);
+			oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTable, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// Only the first row is read; several matching work plan positions would all share the
 			// same allocation dates.
@@ -137,7 +137,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 			// in brackets; all others show the allocation text alone.
 			if (oRs["WorkProcessID"].lValue > 0)
 			{
-				sBarDesc = DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdWorkProcesses", "WorkProcessID=" + oRs["WorkProcessID"].lValue, "", PublicEnums.wfEnumDataSources.eds_Main);
+				sBarDesc = DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdWorkProcesses", "WorkProcessID=" + oRs["WorkProcessID"].lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				sBarDesc = sBarDesc + " (" + oRs["AllocDesc"].sValue + ")";
 			}
 			else

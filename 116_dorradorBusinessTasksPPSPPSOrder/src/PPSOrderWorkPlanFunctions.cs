@@ -62,7 +62,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrders
                 PQParams.AddParam("PPSOrderID", oPPSOrder.oMember.get_lProp("PPSOrderID", 0));
                 // Collects all work plans of the order. Each is loaded and deleted on its own.
                 rsPlans = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPQ(oclientinfo, "PPSOrderWorkplanID", "tdPPSOrderWorkplans", "PPSOrderID=@PPSOrderID", PQParams,
-                    "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfServerConnection);
+                    "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (!rsPlans.EOF)
                 {
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrders
                 // Processes positions newest first by ID. All positions belonging to the journal
                 // position are handled.
                 rsWorkplanPoss = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*", "tdPPSOrderWorkplanPositions", "PPSJournalPosID=@PPSJournalPosID",
-                    PQParams, "", "PPSOrderWorkplanPosID desc", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfServerConnection);
+                    PQParams, "", "PPSOrderWorkplanPosID desc", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (!rsWorkplanPoss.EOF)
                 {
@@ -145,7 +145,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrders
                     // left. An empty plan is deleted as well.
                     PQParams.AddParam("PPSOrderWorkplanID", lID);
                     if (!dorrador.Sys.Data.DataMethods.gbDBExistsPQ(oClientInfo, "PPSOrderWorkplanID", "tdPPSOrderWorkplanPositions", "PPSOrderWorkplanID=@PPSOrderWorkplanID",
-                        PQParams, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfServerConnection))
+                        PQParams, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         oWorkplan = new PPSOrderWorkPlan();
                         oWorkplan.bLoad(oClientInfo, lID);
@@ -215,7 +215,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrders
                             System.DateTime dtPlanEnd = dorrador.Sys.Tools.DataTypeFunctions.dtNull;
 
                             rsTime = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPQ(oClientinfo, "*", "tsTempPPSScheduling",
-                                "UserInitials=@UserInitials and PPSOrderPosID=@PPSOrderPosID", PQParams, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfServerConnection);
+                                "UserInitials=@UserInitials and PPSOrderPosID=@PPSOrderPosID", PQParams, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                             
                             // Collects the earliest start and latest end over all scheduling rows
                             // of this position. These span the planning created below. dtNull

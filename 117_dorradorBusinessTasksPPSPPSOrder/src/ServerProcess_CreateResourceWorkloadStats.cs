@@ -45,7 +45,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             // The filters combine with AND, and a zero or missing ID adds no filter. With no
             // filters set, every resource is taken.
             if (lResourceCatalogID > 0) { sClause = sClause.gsClauseAnd("EXISTS(SELECT * FROM tdResourceCatalogResources rcr WHERE rcr.ResourceID=tdResources.ResourceID AND rcr.ResourceCatalogID=" + lResourceCatalogID.ToString() + ")"); }
-            frsResources = oClientInfo.gfrsGetFastRecordset("ResourceID", "tdResources", sClause, "", "ResourceID", PublicEnums.wfEnumDataSources.Finanz);
+            frsResources = oClientInfo.gfrsGetFastRecordset("ResourceID", "tdResources", sClause, "", "ResourceID", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // One item per resource per day, inclusive of both ends. If dtDateFrom is after
             // dtDateTo, or no resource matches, the list is empty.
@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             // Passing dtDate and the next midnight makes the overlap filters below select every
             // row that touches the day in any way.
             oQueryParams.AddParam("EndDate", dtDate.AddDays(1));
-            rs = oClientInfo.grsGetDBRecordsetPQ("*", "tdStatResourceWorkloads", "ResourceID=@ResourceID AND Date=@Date", oQueryParams, "", "", PublicEnums.wfEnumDataSources.Finanz);
+            rs = oClientInfo.grsGetDBRecordsetPQ("*", "tdStatResourceWorkloads", "ResourceID=@ResourceID AND Date=@Date", oQueryParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Existing rows for past days are kept unless the client value
             // StatCreateResourceWorkload_Override is set. Today and future days are always
             // recalculated.

@@ -152,7 +152,7 @@ namespace dorrador.BusinessTasks.PrintServices
           // When no description is given, the existing form keeps its stored FormDesc. That name
           // is also passed on to the new sections.
           if (sNewFormDesc.bIsNullOrEmpty()) sNewFormDesc = DataMethods.gsGetDBValue(oClientInfo, "FormDesc",
-            "tdPrintForms", "FormID=" + DataTypeFunctions.glCInt(lFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain);
+            "tdPrintForms", "FormID=" + DataTypeFunctions.glCInt(lFormID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
         else
         {
@@ -222,7 +222,7 @@ namespace dorrador.BusinessTasks.PrintServices
           // A name that already exists gets the current date and time appended. It is then cut to
           // 100 characters after quotes are doubled.
           if (DataMethods.gbDBExists(oClientInfo, "FormID",
-                        "tdPrintForms", "FormDesc=" + DataTools.gsStr2Sql(sFormName), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain)) 
+                        "tdPrintForms", "FormDesc=" + DataTools.gsStr2Sql(sFormName), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) 
                         sFormName += DataTypeFunctions.gsCStr(System.DateTime.Now);
 
           sSQL = "INSERT tdPrintForms (FormID,FormDesc,PageSize, Params, DesignType, Margins) " 
@@ -240,7 +240,7 @@ namespace dorrador.BusinessTasks.PrintServices
           // gbFormSave builds.
           sSQL = StringFunctions.Replace(sSQL, "$6$", "0,1;0,1;0,1;0,1;cm", true);
 
-          if (DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain) > 0)
+          if (DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) > 0)
             lResult = lLastFormID;
         }
         catch
@@ -254,7 +254,7 @@ namespace dorrador.BusinessTasks.PrintServices
           sSQL = StringFunctions.Replace(sSQL, "$3$", "A4-hoch;17;25", true);
           sSQL = StringFunctions.Replace(sSQL, "$4$", BasicFunctions.IIf(sDesignType == "-1", csStdFormParams, ""), true);
           sSQL = StringFunctions.Replace(sSQL, "$5$", DataTypeFunctions.gsCStr(DataTypeFunctions.glCInt(sDesignType)), true);
-          if (DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain) > 0)
+          if (DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) > 0)
             lResult = lLastFormID;
         }
 
@@ -262,14 +262,14 @@ namespace dorrador.BusinessTasks.PrintServices
         // lowest MemberID in tdPrintFormMembers.
         lLastSecMemberID = DataMethods.glGetDBValue(oClientInfo,
           "MIN(MemberID)", 
-          "tdPrintFormMembers", "", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain);
+          "tdPrintFormMembers", "", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         lFormID = 1;
         sSQL = "INSERT tdPrintFormsSettings (FormID,MemberID,Sequence) "
         +" VALUES ($1$,$2$,$3$)";
         sSQL = StringFunctions.Replace(sSQL, "$1$", lLastFormID, true);
         sSQL = StringFunctions.Replace(sSQL, "$2$", DataTypeFunctions.gsCStr(lLastSecMemberID), true);
         sSQL = StringFunctions.Replace(sSQL, "$3$", DataTypeFunctions.gsCStr(lFormID), true);
-        DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain);
+        DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         // The new ID is returned even when the insert reported no affected rows, as long as
         // nothing threw.
         lResult=lLastFormID;
@@ -290,13 +290,13 @@ namespace dorrador.BusinessTasks.PrintServices
         string sSQL;
         string sKeySeqFilter = "MemberID=" + DataTypeFunctions.glCInt(sMemberID);
         // Returns false without writing anything when the member does not exist.
-        if (DataMethods.glGetDBCount(oClientInfo, "tdPrintFormMembers", sKeySeqFilter, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain)==0)  return false;
+        if (DataMethods.glGetDBCount(oClientInfo, "tdPrintFormMembers", sKeySeqFilter, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)==0)  return false;
 
         // A form/sequence pair identifies one slot. An occupied slot gets its member replaced; an
         // empty slot gets a new row.
         sKeySeqFilter = "Sequence=" + DataTypeFunctions.glCInt(sSequence) +
             " AND FormID=" + DataTypeFunctions.glCInt(sFormID);
-        if (DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsSettings",  sKeySeqFilter, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain)>0)
+        if (DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsSettings",  sKeySeqFilter, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)>0)
           sSQL = "UPDATE tdPrintFormsSettings" +
                  " SET MemberID=" + DataTypeFunctions.glCInt(sMemberID) + 
                     BasicFunctions.IIf(sPageDisplayParams.bIsNotNullOrEmpty(), ", PageDisplayParams=" + DataTools.gsStr2Sql(sPageDisplayParams), "") +
@@ -316,7 +316,7 @@ namespace dorrador.BusinessTasks.PrintServices
                 + DataTypeFunctions.glCInt(sSequence) + "," +
                 DataTools.gsStr2Sql(sPageDisplayParams) + ")";
 
-        DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain);
+        DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         return true;
       }
       catch (Exception e)
@@ -360,7 +360,7 @@ namespace dorrador.BusinessTasks.PrintServices
 
         // The stored Params are read and only the tags from the dialog are changed. Tags the
         // dialog does not send keep their values.
-        sFormParams = DataMethods.gsGetDBValue(oClientInfo, "Params","tdPrintForms", "FormID=" + lFormID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain);
+        sFormParams = DataMethods.gsGetDBValue(oClientInfo, "Params","tdPrintForms", "FormID=" + lFormID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         sFormParams = ToolFunctions.msSetTagValue(sFormParams, "AutoPB", onModNode.selectSingleNode("chkAutoPB").text);
         sFormParams = ToolFunctions.msSetTagValue(sFormParams, "DefaultFontHeight", onModNode.selectSingleNode("cboFontSize").text);
         sFormParams = ToolFunctions.msSetTagValue(sFormParams, "PosDocHeight", onModNode.selectSingleNode("cboPosDocHeight").text);
@@ -399,7 +399,7 @@ namespace dorrador.BusinessTasks.PrintServices
         sMDBSQL = StringFunctions.Replace(sMDBSQL, "$3$", "Params", true);
         sMDBSQL = StringFunctions.Replace(sMDBSQL, "$4$", sFormParams.gs2Sql(), true);
 
-        bResult = DataMethods2.glDBExecute(oClientInfo, sMDBSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain) > 0;
+        bResult = DataMethods2.glDBExecute(oClientInfo, sMDBSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) > 0;
 
         // Page size is written as name;width;height.
         sPageSize = onModNode.selectSingleNode("cboPageSize").text;
@@ -413,7 +413,7 @@ namespace dorrador.BusinessTasks.PrintServices
         sMDBSQL = StringFunctions.Replace(sMDBSQL, "$2$", sPageSize.gs2Sql(), true);
 
 
-        bResult = DataMethods2.glDBExecute(oClientInfo, sMDBSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain) > 0;
+        bResult = DataMethods2.glDBExecute(oClientInfo, sMDBSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) > 0;
 
         // The node name is matched as spelled, cboPageDsplay.
         if (onModNode.selectSingleNode("cboPageDsplay") != null)
@@ -424,13 +424,13 @@ namespace dorrador.BusinessTasks.PrintServices
           sMDBSQL = StringFunctions.Replace(sMDBSQL, "$2$", onModNode.selectSingleNode("cboPageDsplay").text.gs2Sql(), true);
 
 
-          bResult = DataMethods2.glDBExecute(oClientInfo, sMDBSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain) > 0;
+          bResult = DataMethods2.glDBExecute(oClientInfo, sMDBSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) > 0;
 
         }
         // All section slots are rebuilt from the dialog. The result becomes false when no row was
         // deleted, for example for a form that had no sections.
         sMDBSQL = "DELETE FROM tdPrintFormsSettings WHERE FormID=" + lFormID;
-        bResult &= DataMethods2.glDBExecute(oClientInfo, sMDBSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain) > 0;
+        bResult &= DataMethods2.glDBExecute(oClientInfo, sMDBSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) > 0;
         lSeqCount = 1;
         foreach (dorrador.Sys.Xml.XmlNode oNode in onModNode.childNodes())
         {
@@ -445,7 +445,7 @@ namespace dorrador.BusinessTasks.PrintServices
             sMDBSQL = StringFunctions.Replace(sMDBSQL, "$2$", DataTypeFunctions.gsCStr(DataTypeFunctions.glCInt(oNode.text)), true);
 
             sMDBSQL = StringFunctions.Replace(sMDBSQL, "$3$", DataTypeFunctions.gsCStr(lSeqCount), true);
-            bResult &= DataMethods2.glDBExecute(oClientInfo, sMDBSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain) > 0;
+            bResult &= DataMethods2.glDBExecute(oClientInfo, sMDBSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) > 0;
             lSeqCount = lSeqCount + 1;
           }
         }
@@ -466,7 +466,7 @@ namespace dorrador.BusinessTasks.PrintServices
               // Semicolons are stored as commas, so "a;b" becomes "a,b".
               sMDBSQL = sMDBSQL + " SET PageDisplayParams=" + StringFunctions.Replace(oNode.text,";",",",true).gs2Sql();
               sMDBSQL = sMDBSQL + " WHERE " + sKeySeqFilter;
-              bResult &= DataMethods2.glDBExecute(oClientInfo, sMDBSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain) > 0;
+              bResult &= DataMethods2.glDBExecute(oClientInfo, sMDBSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) > 0;
               lSeqCol = lSeqCol + 1;
             }
           }
@@ -509,9 +509,9 @@ namespace dorrador.BusinessTasks.PrintServices
         // The copy follows the same naming rule as gnCreateNewForm: an existing name gets the
         // current date and time appended.
         if (DataMethods.gbDBExists(oClientInfo, "FormID",
-                      "tdPrintForms", "FormDesc=" + DataTools.gsStr2Sql(sFormName), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain)) sFormName += DataTypeFunctions.gsCStr(System.DateTime.Now);
+                      "tdPrintForms", "FormDesc=" + DataTools.gsStr2Sql(sFormName), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) sFormName += DataTypeFunctions.gsCStr(System.DateTime.Now);
 
-        ors1 = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPrintForms", "FormID=" + lFormIDFrom, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain);
+        ors1 = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPrintForms", "FormID=" + lFormIDFrom, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
         // A missing source form returns 0 and inserts nothing.
         if (ors1.EOF)
@@ -531,7 +531,7 @@ namespace dorrador.BusinessTasks.PrintServices
         DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oTab, ors1, "", ref sCols, ref sVals);
 
         sSQL = "INSERT INTO tdPrintForms(" + sCols + ") VALUES (" + sVals + ")";
-        if (DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain) > 0)
+        if (DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) > 0)
           lResult = lLastFormID;
         else
           return 0;
@@ -558,7 +558,7 @@ namespace dorrador.BusinessTasks.PrintServices
           // the source.
           sSQL = StringFunctions.Replace(sSQL, "$3$", ors1.get_Fields("Sequence").sValue, true);
           sSQL = StringFunctions.Replace(sSQL, "$4$", ors1.get_Fields("PageDisplayParams").sValue.gs2Sql(), true);
-          DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceMain);
+          DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
           ors1.MoveNext();
         }
         ors1.Close();

@@ -147,7 +147,7 @@
                             sSQL = sSQL.Replace("#7#", StringFunctions.Replace(oSectionField.selectSingleNode("Params").text, "'", "''", true));
                             sSQL = sSQL.Replace("#8#", StringFunctions.Replace(oSectionField.selectSingleNode("Align").text, "'", "''", true));
                         }
-                        DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfServerData);
+                        DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                 }
                 return true;
@@ -231,7 +231,7 @@
                                             "tdPrintFormMembers",
                                             "MemberID=" +
                                             DataTypeFunctions.glCInt(
-                                                lMemberID), "", PublicEnums.wfEnumDataSources.wfServerData) +
+                                                lMemberID), "", PublicEnums.wfEnumDataSources.wfDataSourceData) +
                             "]]></MemberDesc>" + StringFunctions.vbCrLf();
                 psXML += "</wfSectionPage>" + StringFunctions.vbCrLf();
                 RowRst.Close();
@@ -274,7 +274,7 @@
             try
             {
                 sDesignType = DataTypeFunctions.gsCStr(DataMethods.glGetDBValue(oClientInfo, "DesignType", "tdPrintFormsMemberTypes",
-                                                     "MemberTypeID=" + lMemberTypeID, 0, PublicEnums.wfEnumDataSources.wfServerData));
+                                                     "MemberTypeID=" + lMemberTypeID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
                 NewSectionID = Section.glGetNextSectionID(oClientInfo);
                 
                 //New section.
@@ -287,7 +287,7 @@
                     sSQL = sSQL.Replace("$3$", DataTypeFunctions.gsCStr(lMemberTypeID));
                     sSQL = sSQL.Replace("$4$", DataTools.gsDateTime2Sql(oClientInfo.oClientProperties.dtBookingDate));
                     sSQL = sSQL.Replace("$5$", DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser));
-                    if (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfServerData) > 0)
+                    if (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData) > 0)
                         lReturn = NewSectionID;
                     else
                         lReturn = 0;
@@ -299,7 +299,7 @@
                     sSQL = sSQL.Replace("$1$", DataTypeFunctions.gsCStr(NewSectionID));
                     sSQL = sSQL.Replace("$2$", StringFunctions.Left(sMemberName.Replace("'", "''"), 100));
                     sSQL = sSQL.Replace("$3$", DataTypeFunctions.gsCStr(lMemberTypeID));
-                    if (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfServerData) > 0)
+                    if (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData) > 0)
                         lReturn = NewSectionID;
                     else
                         lReturn = 0;
@@ -358,7 +358,7 @@
             try
             {
                 if (DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsMemberContent", "MemberID=" + DataTypeFunctions.glCInt(sMemberID),
-                                             "*", PublicEnums.wfEnumDataSources.wfServerData)==0)
+                                             "*", PublicEnums.wfEnumDataSources.wfDataSourceData)==0)
                 {
                     sSQL = "INSERT tdPrintFormsMemberContent " +
                             "(MemberID,Row,Col,ActionID,ActionText,Content,Align,Params) " +
@@ -458,7 +458,7 @@
                                 " AND Col=" + ColCount;
 
                         if (DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsMemberContent", sWhere,
-                                                  "*", PublicEnums.wfEnumDataSources.wfServerData) == 0)
+                                                  "*", PublicEnums.wfEnumDataSources.wfDataSourceData) == 0)
                         {
                             sSQL = "INSERT tdPrintFormsMemberContent " +
                                    "(MemberID,Row,Col,Content,ActionID,ActionText,Params,CustomFieldParams) " +
@@ -488,7 +488,7 @@
                                 sSQL = sSQL.Replace("#8#", "");
                             }
                             
-                            bOk = (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfServerData)>0);
+                            bOk = (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData)>0);
                             if (!bOk)
                             {
                                 break;
@@ -507,7 +507,7 @@
                             sSQL = sSQL.Replace("#6#", DataTools.gsStr2Sql(oSectionField.selectSingleNode("ActionText").text));
                             Debug.Print(oSectionField.selectSingleNode("ActionText").text);
                             sParDefault = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdPrintFormsMemberContent",
-                                                                     sWhere, "", PublicEnums.wfEnumDataSources.wfServerData);
+                                                                     sWhere, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             sColWidth = DataTypeFunctions.gsCStr(ToolFunctions.gsGetColspanWidth(oXML, DataTypeFunctions.gsCStr(lDesignType), RowCount, ColCount));
                             sColWidth = (sColWidth.bIsNullOrEmpty() ? sSectionWidth : sColWidth);
                             sColWidth = sColWidth.Replace(",", "." );
@@ -549,7 +549,7 @@
                             {
                                 sSQL = sSQL.Replace("#8#", "''");
                             }
-                            bOk = (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfServerData) > 0);
+                            bOk = (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData) > 0);
                         }
                     }
                 }
@@ -813,7 +813,7 @@
                 NewSectionID = Section.glGetNextSectionID(oClientInfo);
 
                 MemberTypeID = DataMethods.glGetDBValue(oClientInfo, "MemberTypeID", "tdPrintFormMembers",
-                                        "MemberID=" + lMemberID, 0, PublicEnums.wfEnumDataSources.wfServerData);
+                                        "MemberID=" + lMemberID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // copy Section
                 try
@@ -824,7 +824,7 @@
                     sSQL = sSQL.Replace("$3$", DataTypeFunctions.gsCStr(MemberTypeID));
                     sSQL = sSQL.Replace("$4$", DataTools.gsDateTime2Sql(oClientInfo.oClientProperties.dtBookingDate));
                     sSQL = sSQL.Replace("$5$", DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser));
-                    DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfServerData);
+                    DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     lReturn = NewSectionID;
                 }
                 catch (Exception)
@@ -833,7 +833,7 @@
                     sSQL = sSQL.Replace("$1$", DataTypeFunctions.gsCStr(NewSectionID));
                     sSQL = sSQL.Replace("$2$", StringFunctions.Replace(sNewMemberName, "'", "''", true));
                     sSQL = sSQL.Replace("$3$", DataTypeFunctions.gsCStr(MemberTypeID));
-                    DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfServerData);
+                    DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     lReturn = NewSectionID;
                 }
                 
@@ -862,7 +862,7 @@
                     {
                         sSQL = sSQL.Replace("$9$", "''");
                     }
-                    DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfServerData);
+                    DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     lReturn = NewSectionID;
                     Rst.MoveNext();
                 }
@@ -946,7 +946,7 @@
                                 " AND Row=" + DataTypeFunctions.gsCStr(RowCount) +
                                 " AND Col=" + DataTypeFunctions.gsCStr(ColCount);
                         if (DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsMemberContent", sWhere,
-                                                  "*", PublicEnums.wfEnumDataSources.wfServerData) == 0)
+                                                  "*", PublicEnums.wfEnumDataSources.wfDataSourceData) == 0)
                         {
                             sSQL = "INSERT tdPrintFormsMemberContent " +
                                    "(MemberID,Row,Col,Content,ActionID,ActionText,Params) " +
@@ -967,7 +967,7 @@
                             sParDefault = sParDefault.Replace(",", ".");
                             sSQL = sSQL.Replace("#7#", DataTools.gsStr2Sql(sParDefault));
                             
-                            bOk = (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfServerData)>0);
+                            bOk = (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData)>0);
                             if (!bOk)
                             {
                                 break;
@@ -985,7 +985,7 @@
                             sSQL = sSQL.Replace("#6#", StringFunctions.Replace(oSectionField.selectSingleNode("ActionText").text, "'", "", true));
                             Debug.Print(oSectionField.selectSingleNode("ActionText").text);
                             sParDefault = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdPrintFormsMemberContent",
-                                                                     sWhere, "", PublicEnums.wfEnumDataSources.wfServerData);
+                                                                     sWhere, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             sColWidth = DataTypeFunctions.gsCStr(ToolFunctions.gsGetColspanWidth(oXML, DataTypeFunctions.gsCStr(lDesignType), RowCount, ColCount));
                             sColWidth = StringFunctions.Replace((sColWidth.bIsNullOrEmpty() ? sSectionWidth : sColWidth), ",",".",true);
 
@@ -1014,7 +1014,7 @@
                             sParDefault = msSetTagValue(sParDefault, "BorderColor", gsGetTagValue(sParNew, "BorderColor"));
                             sParDefault = msSetTagValue(sParDefault, "GroupTypeToShow", gsGetTagValue(sParNew, "GroupTypeToShow"));
                             sSQL = sSQL.Replace("#7#", StringFunctions.Replace(sParDefault, "'", "''", true));
-                            bOk = (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfServerData) > 0);
+                            bOk = (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData) > 0);
                         }
                     }
                 }

@@ -50,7 +50,7 @@ namespace dorrador.BusinessTasks.PrintServices
                 case "Sales": case "SalesOrders":
                     sEntityType = "SalesOrders";
                     FastRecordset oFRs = DataMethods.gfrsGetFastRecordset(oClientInfo,
-                        "CustomerNumber,CustomerGroup,CustomerID,OrderType,OrderNumber,DivisionNr", "tdSalesOrders", "OrderID=" + DataTypeFunctions.glCInt(sRecordID), "", "", PublicEnums.wfEnumDataSources.DBData);
+                        "CustomerNumber,CustomerGroup,CustomerID,OrderType,OrderNumber,DivisionNr", "tdSalesOrders", "OrderID=" + DataTypeFunctions.glCInt(sRecordID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // If the order does not exist, the customer fields stay empty and 0, and the
                     // lookups below run with ID 0.
                     if (!oFRs.EOF)
@@ -73,7 +73,7 @@ namespace dorrador.BusinessTasks.PrintServices
                 case "Purchase": case "PurchaseOrders":
                     sEntityType = "PurchaseOrders";
                     FastRecordset oPORs = DataMethods.gfrsGetFastRecordset(oClientInfo,
-                        "SupplierNumber,SupplierGroup,SupplierID,OrderType,OrderNumber,DivisionNr", "tdPurchaseOrders", "OrderID=" + DataTypeFunctions.glCInt(sRecordID), "", "", PublicEnums.wfEnumDataSources.DBData);
+                        "SupplierNumber,SupplierGroup,SupplierID,OrderType,OrderNumber,DivisionNr", "tdPurchaseOrders", "OrderID=" + DataTypeFunctions.glCInt(sRecordID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!oPORs.EOF)
                     {
                         sCustomerNumber = oPORs[0].sValue;

@@ -15,9 +15,9 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             Orders.PurchaseOrder oPO = (Orders.PurchaseOrder)oParam;
 
             int lOrderType = oPO.oMember.get_lProp("OrderType", 0);
-            bool bIsBlanket = Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdPurchaseOrderTypes", $"OrderType={lOrderType}", false, Sys.Data.PublicEnums.wfEnumDataSources.DataSourcesReadOnly);
+            bool bIsBlanket = Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdPurchaseOrderTypes", $"OrderType={lOrderType}", false, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!bIsBlanket) return;
-            int lBlanketOrderID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BlanketOrderID", "tdBlanketPurchaseOrders", $"PurchaseOrderID={oPO.lOrderID}", 0, Sys.Data.PublicEnums.wfEnumDataSources.DataSourcesReadOnly);
+            int lBlanketOrderID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BlanketOrderID", "tdBlanketPurchaseOrders", $"PurchaseOrderID={oPO.lOrderID}", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lBlanketOrderID == 0) return;
             string sClause = $"BlanketOrderID={lBlanketOrderID}";
 
@@ -39,9 +39,9 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             Orders.PurchaseOrder oPO = (Orders.PurchaseOrder)oParam;
 
             int lOrderType = oPO.oMember.get_lProp("OrderType", 0);
-            bool bIsBlanket = Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdPurchaseOrderTypes", $"OrderType={lOrderType}", false, Sys.Data.PublicEnums.wfEnumDataSources.DataSourcesReadOnly);
+            bool bIsBlanket = Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdPurchaseOrderTypes", $"OrderType={lOrderType}", false, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!bIsBlanket) return;
-            int lBlanketOrderID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BlanketOrderID", "tdBlanketPurchaseOrders", $"PurchaseOrderID={oPO.lOrderID}", 0, Sys.Data.PublicEnums.wfEnumDataSources.DataSourcesReadOnly);
+            int lBlanketOrderID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BlanketOrderID", "tdBlanketPurchaseOrders", $"PurchaseOrderID={oPO.lOrderID}", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lBlanketOrderID == 0) return;
             // Any call-off line on this agreement cancels the delete, so OnAfter never has to
             // remove call-off lines.

@@ -27,7 +27,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                 $" INNER JOIN tdBlanketPurchaseOrderProducts bop ON bopp.BlanketOrderProductID=bop.BlanketOrderProductID " +
                 $" INNER JOIN tdBlanketPurchaseOrders bo ON bopp.BlanketOrderID=bo.BlanketOrderID " +
                 $" INNER JOIN tdPurchaseOrders so ON bo.PurchaseOrderID=so.OrderID";
-            Sys.Data.Recordset DBR = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, s, sFrom, $"bopp.ProductPosID={lProductPosID}", "", "", Sys.Data.PublicEnums.wfEnumDataSources.DataSourcesReadOnly);
+            Sys.Data.Recordset DBR = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, s, sFrom, $"bopp.ProductPosID={lProductPosID}", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (DBR.EOF) return false;
 
             DateTime dtDeliveryDate = DBR["DeliveryDate"].dtValue;
@@ -84,7 +84,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
         public static int glCreateOrder(Sys.Data.ClientInfo oClientInfo, int lProductPosID)
         {
             
-            Sys.Data.Recordset DBR = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBlanketPurchaseOrderProductPos", $"ProductPosID={lProductPosID}", "", "", Sys.Data.PublicEnums.wfEnumDataSources.DataSourcesReadOnly);
+            Sys.Data.Recordset DBR = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBlanketPurchaseOrderProductPos", $"ProductPosID={lProductPosID}", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (DBR.EOF) return 0;
 
             // schon existierend ?
@@ -168,7 +168,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             
             lOrderID = Orders.PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, oPO, true);
             if (lOrderID == 0)
-                oClientInfo.oErrors.bAdd(0,oPO.oMember.get_sProp("Message", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.ErrorOccurred);
+                oClientInfo.oErrors.bAdd(0,oPO.oMember.get_sProp("Message", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
             else
             {
                 // The line is linked to the new position and its planning entry removed only after
@@ -186,7 +186,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
         public static int glCreateDelivery(Sys.Data.ClientInfo oClientInfo, int lProductPosID)
         {
 
-            Sys.Data.Recordset DBR = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBlanketPurchaseOrderProductPos", $"ProductPosID={lProductPosID}", "", "", Sys.Data.PublicEnums.wfEnumDataSources.DataSourcesReadOnly);
+            Sys.Data.Recordset DBR = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBlanketPurchaseOrderProductPos", $"ProductPosID={lProductPosID}", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (DBR.EOF) return 0;
 
             // schon existierend ?
@@ -218,7 +218,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             if (!Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "PurchaseBlanketOrder", "CreateDelivery", "", po, ref sErrMsg))
             
             {
-                oClientInfo.oErrors.bAdd(0, sErrMsg, "", Sys.Data.PublicEnums.wfEnumErrorTypes.ErrorOccurred);
+                oClientInfo.oErrors.bAdd(0, sErrMsg, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return 0;
             }
             foreach (Orders.PurchaseOrderPos oPos in oPO.Positions)
@@ -265,7 +265,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             if ( lOrderID== 0)
                lOrderID= Orders.PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, oPO, false);
             if (lOrderID == 0)
-                oClientInfo.oErrors.bAdd(0, oPO.oMember.get_sProp("Message", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.ErrorOccurred);
+                oClientInfo.oErrors.bAdd(0, oPO.oMember.get_sProp("Message", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
             else
             {
                 Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdBlanketPurchaseOrderProductPos", $"PurchaseOrderPosIDDelivery={foundPosition.oMember.get_lProp("OrderPosID", 0)},MainPosID={foundPosition.oMember.get_lProp("MainPosID", 0)}",
@@ -327,7 +327,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             sSupplierClause = po.get_sProp("SupplierClause");
             if (sSupplierClause.bIsNotNullOrEmpty()) sClause = sClause.gsClauseAnd(sSupplierClause);
 
-            DBR = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "o.BlanketOrderID", sTable, sClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.DataSourcesReadOnly);
+            DBR = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "o.BlanketOrderID", sTable, sClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!DBR.EOF)
             {
 

@@ -41,20 +41,20 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                 // Two separate lookups on the same product row; a missing row yields 0, and the
                 // later lookups then return empty strings.
                 int lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdBlanketPurchaseOrderProducts",
-                    "BlanketOrderProductID=" + lRow.ToString(), 0, PublicEnums.wfEnumDataSources.wfPrimaryDB);
+                    "BlanketOrderProductID=" + lRow.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 int lOrderPosID = DataMethods.glGetDBValue(oClientInfo, "InitialPurchaseOrderPosID", "tdBlanketPurchaseOrderProducts",
-                    "BlanketOrderProductID=" + lRow.ToString(), 0, PublicEnums.wfEnumDataSources.wfPrimaryDB);
+                    "BlanketOrderProductID=" + lRow.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 string sInfoText = "";
                 sInfoText += DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts",
-                        "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfPrimaryDB);
+                        "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sInfoText += ", " + DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdProducts",
-                    "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfPrimaryDB);
+                    "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // The group line shows the quantity of the initial purchase order position
                 // followed by the product's base unit, e.g. "4711, Schraube, 500 Stk".
                 sInfoText += ", " + DataMethods.gsGetDBValue(oClientInfo, "Quantity", "tdPurchaseOrderPos",
-                    "OrderPosID=" + lOrderPosID.ToString(), "", PublicEnums.wfEnumDataSources.wfPrimaryDB);
+                    "OrderPosID=" + lOrderPosID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sInfoText += " " + DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts",
-                    "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfPrimaryDB);
+                    "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 return sInfoText;
             }
             
@@ -104,7 +104,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             // goods receipt date first, then order date, then the planned date.
             sGroupFields = " rptGroupValue, ISNULL(sop2.DeliveryDate,ISNULL(sop1.DeliveryDate,bopp.DeliveryDate))";
 
-            Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sGroupFields, PublicEnums.wfEnumDataSources.wfPrimaryDB);
+            Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sGroupFields, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return rsBody;
         }
@@ -128,7 +128,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
         {
             //Ermitteln der Anzahl der Datensaetze
             int lRecCount = DataMethods.glGetDBCount(oClientInfo, "tdBlanketPurchaseOrderProductPos", msGetClause(oClientInfo, sParams), "*",
-                PublicEnums.wfEnumDataSources.wfPrimaryDB);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lRecCount > 0)
             {
                 int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReport);

@@ -49,7 +49,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                 // address gives an empty group line.
                 Recordset rsBlanketOrder = DataMethods.grsGetDBRecordset(oClientInfo, "bo.BlanketOrderNumber,a.Matchcode,bo.OrderDateFrom,bo.OrderDateTo", 
                     "tdBlanketPurchaseOrders bo INNER JOIN tdSuppliers c ON bo.SupplierID=c.SupplierID INNER JOIN tdAddresses a ON c.AddressID=a.AddressID",  
-                    "BlanketOrderID=" + lBlanketOrderID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfPrimaryDB);
+                    "BlanketOrderID=" + lBlanketOrderID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (!rsBlanketOrder.EOF)
                 {
@@ -135,7 +135,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
 
             sClause = msGetClause(oClientInfo, sParams);
             sGroupFields = " rptGroupValue";
-            Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sGroupFields, PublicEnums.wfEnumDataSources.wfPrimaryDB);
+            Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sGroupFields, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The loop walks only the current page; after it the recordset is at EOF, and the
             // caller receives it in that position.
             while(!rsBody.EOF)
@@ -173,7 +173,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             //Ermitteln der Anzahl der Datensaetze
             int lRecCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams),
                 msGetClause(oClientInfo, sParams), "*",
-                PublicEnums.wfEnumDataSources.wfPrimaryDB);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lRecCount > 0)
             {
                 int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReport);
@@ -254,7 +254,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                 else
                 {
                     sSupplierGroupTree = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", 
-                                "SupplierGroupName=" + DataTools.gsStr2Sql(sSupplierGroup), "", PublicEnums.wfEnumDataSources.wfPrimaryDB);
+                                "SupplierGroupName=" + DataTools.gsStr2Sql(sSupplierGroup), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // If the group has no stored tree path, the filter falls back to an exact
                     // match rather than LIKE '%', which would match every group.
                     if(sSupplierGroupTree.bIsNotNullOrEmpty())
@@ -277,7 +277,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                 else
                 {
                     sOrderGroupTree = DataMethods.gsGetDBValue(oClientInfo, "BlanketOrderGroupTree", "tdBlanketPurchaseOrderGroups",
-                                "BlanketOrderGroupName=" + DataTools.gsStr2Sql(sOrderGroup), "", PublicEnums.wfEnumDataSources.wfPrimaryDB);
+                                "BlanketOrderGroupName=" + DataTools.gsStr2Sql(sOrderGroup), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // Same subgroup rule as for supplier groups, applied to the blanket order
                     // group tree.
                     if (sOrderGroupTree.bIsNotNullOrEmpty())

@@ -36,7 +36,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             }
             else
             {
-                bool bIsBlanketOrder = DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdPurchaseOrderTypes", "OrderType=" + lOrderType, false, PublicEnums.wfEnumDataSources.wfSourceUser);
+                bool bIsBlanketOrder = DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdPurchaseOrderTypes", "OrderType=" + lOrderType, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (bIsBlanketOrder)
                 {
                     // This currently always succeeds. The error branch reads the text from
@@ -50,7 +50,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                 {
                     // Ordinary orders with WarehouseStock = 1 are treated as deliveries against
                     // agreement movements.
-                    int lWarehouseStock = DataMethods.glGetDBValue(oClientInfo, "WarehouseStock", "tdPurchaseOrderTypes", "OrderType=" + lOrderType, 0, PublicEnums.wfEnumDataSources.wfSourceUser);
+                    int lWarehouseStock = DataMethods.glGetDBValue(oClientInfo, "WarehouseStock", "tdPurchaseOrderTypes", "OrderType=" + lOrderType, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lWarehouseStock == 1)
                     {
                         mSaveDelivery(oClientInfo, oOrder);
@@ -67,9 +67,9 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
 
             PurchaseOrder oOrder = (PurchaseOrder)oParam;
             int lOrderType = oOrder.oMember.get_lProp("OrderType", 0);
-            bool bIsBlanketOrder = DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdPurchaseOrderTypes", "OrderType=" + lOrderType, false, PublicEnums.wfEnumDataSources.wfSourceUser);
+            bool bIsBlanketOrder = DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdPurchaseOrderTypes", "OrderType=" + lOrderType, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!bIsBlanketOrder) { return; }
-            int lBlanketOrderID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderID", "tdBlanketPurchaseOrders", "PurchaseOrderID=" + oOrder.lOrderID, 0, PublicEnums.wfEnumDataSources.wfSourceUser);
+            int lBlanketOrderID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderID", "tdBlanketPurchaseOrders", "PurchaseOrderID=" + oOrder.lOrderID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // A new agreement has no stored items yet, so there is nothing to protect from
             // deletion.
             if (lBlanketOrderID != 0)
@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                 {
                     if (pos.oMember.get_lProp("PosType", 0) != 1) { continue; }
                     if (!pos.oMember.get_bProp("PosDeleted")) { continue; }
-                    int lBlanketOrderProductID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderProductID", "tdBlanketPurchaseOrderProducts", "BlanketOrderID=" + lBlanketOrderID + " AND InitialPurchaseOrderPosID=" + pos.oMember.get_lProp("OrderPosID", 0), 0, PublicEnums.wfEnumDataSources.wfSourceUser);
+                    int lBlanketOrderProductID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderProductID", "tdBlanketPurchaseOrderProducts", "BlanketOrderID=" + lBlanketOrderID + " AND InitialPurchaseOrderPosID=" + pos.oMember.get_lProp("OrderPosID", 0), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lBlanketOrderProductID == 0) { continue; }
                     // Agreement lines that already have movements must not be deleted. Cancelling
                     // stops the save, and sMsg keeps the position number of the last blocked line.
@@ -100,7 +100,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
         private bool mbSaveBlanketOrder(ClientInfo oClientInfo, PurchaseOrder oOrder)
         {
             string sOrderPosIDs = "";
-            int lBlanketOrderID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderID", "tdBlanketPurchaseOrders", "PurchaseOrderID=" + oOrder.lOrderID, 0, PublicEnums.wfEnumDataSources.wfSourceUser);
+            int lBlanketOrderID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderID", "tdBlanketPurchaseOrders", "PurchaseOrderID=" + oOrder.lOrderID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The agreement header is created on the first save only. Later saves keep the stored
             // number, description and creation data.
             if (lBlanketOrderID == 0)
@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                 if (sOrderPosIDs.bIsNotNullOrEmpty()) { sOrderPosIDs += ","; }
                 sOrderPosIDs += pos.oMember.get_lProp("OrderPosID", 0).ToString();
 
-                int lBlanketOrderProductID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderProductID", "tdBlanketPurchaseOrderProducts", "BlanketOrderID=" + lBlanketOrderID + " AND InitialPurchaseOrderPosID=" + pos.oMember.get_lProp("OrderPosID", 0), 0, PublicEnums.wfEnumDataSources.wfSourceUser);
+                int lBlanketOrderProductID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderProductID", "tdBlanketPurchaseOrderProducts", "BlanketOrderID=" + lBlanketOrderID + " AND InitialPurchaseOrderPosID=" + pos.oMember.get_lProp("OrderPosID", 0), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // An agreement item is created once per initial order position and never
                 // duplicated on re-save.
                 if (lBlanketOrderProductID == 0)
@@ -165,8 +165,8 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             bool bIsRefOrderBlanket = false;
             if (lReferenceOrderID != 0)
             {
-                int lOrderType = DataMethods.glGetDBValue(oClientInfo, "OrderType", "tdPurchaseOrders", "OrderID=" + lReferenceOrderID, 0, PublicEnums.wfEnumDataSources.wfSourceUser);
-                bIsRefOrderBlanket = DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdPurchaseOrderTypes", "OrderType=" + lOrderType, false, PublicEnums.wfEnumDataSources.wfSourceUser);
+                int lOrderType = DataMethods.glGetDBValue(oClientInfo, "OrderType", "tdPurchaseOrders", "OrderID=" + lReferenceOrderID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                bIsRefOrderBlanket = DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdPurchaseOrderTypes", "OrderType=" + lOrderType, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             // The order does not reference a blanket order. Planned quantities are reduced through
             // positions already linked to a planning line, but only when the sub-planning setting
@@ -195,18 +195,18 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                 int lBlanketOrderProductID = 0;
                 if (pos.oMember.get_lProp("ReferencePosID", 0) != 0)
                 {
-                    lBlanketOrderProductID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderProductID", "tdBlanketPurchaseOrderProducts", "InitialPurchaseOrderPosID=" + pos.oMember.get_lProp("ReferencePosID", 0), 0, PublicEnums.wfEnumDataSources.wfSourceUser);
+                    lBlanketOrderProductID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderProductID", "tdBlanketPurchaseOrderProducts", "InitialPurchaseOrderPosID=" + pos.oMember.get_lProp("ReferencePosID", 0), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 if (lBlanketOrderProductID != 0)
                 {
-                    int lBlanketOrderID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderID", "tdBlanketPurchaseOrderProducts", "BlanketOrderProductID=" + lBlanketOrderProductID, 0, PublicEnums.wfEnumDataSources.wfSourceUser);
-                    int lProductPosID = DataMethods.glGetDBValue(oClientInfo, "ProductPosID", "tdBlanketPurchaseOrderProductPos", "BlanketOrderID=" + lBlanketOrderID + " AND BlanketOrderProductID=" + lBlanketOrderProductID + " AND PurchaseOrderPosIDOrder=" + pos.oMember.get_lProp("OrderPosID", 0), 0, PublicEnums.wfEnumDataSources.wfSourceUser);
+                    int lBlanketOrderID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderID", "tdBlanketPurchaseOrderProducts", "BlanketOrderProductID=" + lBlanketOrderProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    int lProductPosID = DataMethods.glGetDBValue(oClientInfo, "ProductPosID", "tdBlanketPurchaseOrderProductPos", "BlanketOrderID=" + lBlanketOrderID + " AND BlanketOrderProductID=" + lBlanketOrderProductID + " AND PurchaseOrderPosIDOrder=" + pos.oMember.get_lProp("OrderPosID", 0), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // A position without its own movement first tries to claim an unassigned
                     // planned line for the same delivery date, so planned and ordered quantities
                     // are not counted twice.
                     if (lProductPosID == 0 && cBaseQuantity != 0)
                     {
-                        lProductPosID = DataMethods.glGetDBValue(oClientInfo, "ProductPosID", "tdBlanketPurchaseOrderProductPos", "BlanketOrderID=" + lBlanketOrderID + " AND BlanketOrderProductID=" + lBlanketOrderProductID + " AND PurchaseOrderPosIDOrder IS NULL " + " AND DeliveryDate=" + DataTools.gsDate2Sql(pos.oMember.get_dtProp("DeliveryDate")), 0, PublicEnums.wfEnumDataSources.wfSourceUser);
+                        lProductPosID = DataMethods.glGetDBValue(oClientInfo, "ProductPosID", "tdBlanketPurchaseOrderProductPos", "BlanketOrderID=" + lBlanketOrderID + " AND BlanketOrderProductID=" + lBlanketOrderProductID + " AND PurchaseOrderPosIDOrder IS NULL " + " AND DeliveryDate=" + DataTools.gsDate2Sql(pos.oMember.get_dtProp("DeliveryDate")), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     if (lProductPosID == 0 && cBaseQuantity != 0)
                     {
@@ -234,7 +234,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                 if (pos.oMember.get_bProp("PosDeleted")) { continue; }
                 // Finds a movement for the same MainPosID whose delivery position is not set or no
                 // longer exists, so a delivery links to at most one open movement.
-                int lProductPosID = DataMethods.glGetDBValue(oClientInfo, "bp.ProductPosID", "tdBlanketPurchaseOrderProductPos bp  LEFT JOIN tdPurchaseOrderPos pop ON bp.PurchaseOrderPosIDDelivery = pop.OrderPosID ", "bp.MainPosID=" + pos.oMember.get_lProp("MainPosID", 0) + " AND pop.OrderPosID IS NULL", 0, PublicEnums.wfEnumDataSources.wfSourceUser);
+                int lProductPosID = DataMethods.glGetDBValue(oClientInfo, "bp.ProductPosID", "tdBlanketPurchaseOrderProductPos bp  LEFT JOIN tdPurchaseOrderPos pop ON bp.PurchaseOrderPosIDDelivery = pop.OrderPosID ", "bp.MainPosID=" + pos.oMember.get_lProp("MainPosID", 0) + " AND pop.OrderPosID IS NULL", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lProductPosID != 0)
                 {
                     string sUpdates = "PurchaseOrderPosIDDelivery=" + pos.oMember.get_lProp("OrderPosID", 0);
@@ -251,7 +251,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             }
 
 
-            int lProductPosID = DataMethods.glGetDBValue(oClientInfo, "ProductPosID", "tdBlanketPurchaseOrderProductPos", "PurchaseOrderPosIDOrder=" + oPos.oMember.get_lProp("OrderPosID", 0), 0, PublicEnums.wfEnumDataSources.wfSourceUser);
+            int lProductPosID = DataMethods.glGetDBValue(oClientInfo, "ProductPosID", "tdBlanketPurchaseOrderProductPos", "PurchaseOrderPosIDOrder=" + oPos.oMember.get_lProp("OrderPosID", 0), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lProductPosID == 0)
             {
                 // es wurde kein Disponierung zwischen der Bestellung und dem Rahmenauftrag hergestellt, also Abbruch
@@ -260,12 +260,12 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
 
             decimal cBaseQuantity = oPos.oMember.get_cProp("BaseQuantity");
             decimal cNewQuantity;
-            decimal cOldQuantity = DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdBlanketPurchaseOrderProductPos", "ProductPosID=" + lProductPosID, decimal.Zero, PublicEnums.wfEnumDataSources.wfSourceUser);
+            decimal cOldQuantity = DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdBlanketPurchaseOrderProductPos", "ProductPosID=" + lProductPosID, decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The difference between the new position quantity and the quantity stored on the
             // linked planning line. Example: 80 now against 100 stored gives -20, which is handed
             // back to open planning.
             cNewQuantity = cBaseQuantity - cOldQuantity;
-            int lOldBlanketOrderProductID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderProductID", "tdBlanketPurchaseOrderProductPos", "ProductPosID=" + lProductPosID, 0, PublicEnums.wfEnumDataSources.wfSourceUser);
+            int lOldBlanketOrderProductID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderProductID", "tdBlanketPurchaseOrderProductPos", "ProductPosID=" + lProductPosID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             mSubPlanningQuantity(oClientInfo, lOldBlanketOrderProductID, cNewQuantity, oPos.oMember.get_dtProp("DeliveryDate"));
             // The stored quantity is overwritten only after the planning lines have been adjusted,
             // because the difference above is read from it.

@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 {
                 sDate = oClientInfo.oClientProperties.dtBookingDate.ToShortDateString();
                 sName = Sys.Main.User.gsGetUserDesc(oClientInfo);
-                sNumber = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "max(BatchDesc)", "tdPurchaseProposalBatches", "UserName = " + Sys.Data.Extensions.gs2Sql(sUser) + " AND CreationDate = " + Sys.Data.DataTools.gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate), "", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                sNumber = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "max(BatchDesc)", "tdPurchaseProposalBatches", "UserName = " + Sys.Data.Extensions.gs2Sql(sUser) + " AND CreationDate = " + Sys.Data.DataTools.gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // The first batch of a user on a booking date gets 001.
                 if (Sys.Data.Extensions.bIsNullOrEmpty(sNumber))
@@ -45,7 +45,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 //Wenn Batch zu Projekt, dann Nummer anhängen
                 if (lBatchType == 4)
                     {
-                    sOrderNumber = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ProjectNumber", "tdProjects", "ProjectID=" + lReferenceID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                    sOrderNumber = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ProjectNumber", "tdProjects", "ProjectID=" + lReferenceID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (Sys.Data.Extensions.bIsNotNullOrEmpty(sOrderNumber))
                         {
                         // The project number is capped at 20 characters so that it does not take
@@ -70,7 +70,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 for (int i = 0; i < 999; i++)
                     {
                     string BatchDesc = sName + " - " + sDate + " - " + sOrderNumber + sNumber;
-                    if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "BatchID", "tdPurchaseProposalBatches", "BatchDesc=" + Sys.Data.Extensions.gs2Sql(BatchDesc), Sys.Data.PublicEnums.wfEnumDataSources.wfBoth))
+                    if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "BatchID", "tdPurchaseProposalBatches", "BatchDesc=" + Sys.Data.Extensions.gs2Sql(BatchDesc), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                         sNumber = Sys.Tools.StringFunctions.Format(Sys.Tools.DataTypeFunctions.Val((Sys.Tools.StringFunctions.Right(sNumber, 3))) + 1, "000");
                     else
                         break;
@@ -105,7 +105,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             string sFilter = "BatchID=" + lBatchID.ToString();
 
             //Sind bereits Vorschläge bestellt, wird der Batch abgeschlossen und nur unbearbeitete Vorschläge werden gelöscht
-            if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "BatchID", "tdPurchaseProposalOrders", sFilter, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth))
+            if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "BatchID", "tdPurchaseProposalOrders", sFilter, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                 Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdPurchaseProposalBatches", "Completed=-1", sFilter);
 
@@ -162,20 +162,20 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             // returned.
             if (lBatchID == 0)
                 {
-                oClientInfo.oErrors.bAdd(0, "glAddProposalItem: kein Batch angegeben", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfDataAccess, 0);
+                oClientInfo.oErrors.bAdd(0, "glAddProposalItem: kein Batch angegeben", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
                 }
 
             if (lProductID == 0)
                 {
-                oClientInfo.oErrors.bAdd(0, "glAddProposalItem: kein Artikel angegeben", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfDataAccess, 0);
+                oClientInfo.oErrors.bAdd(0, "glAddProposalItem: kein Artikel angegeben", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
                 }
 
             sCurrUnit = Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod);
 
             //Wert der zu dokumentierenden Basiseinheit
-            sUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts", "ProductID=" + lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            sUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts", "ProductID=" + lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             //Default Lieferantendaten
             if (lSupplierID == -1)
@@ -183,13 +183,13 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 // The main supplier is taken only if it is active. Otherwise a supplier is chosen
                 // only when exactly one active supplier is linked to the product. If none or
                 // several are linked, the line stays without a supplier.
-                lSupplierID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "p.MainSupplier", "tdProducts p INNER JOIN tdSuppliers s ON p.MainSupplier=s.SupplierID", "s.InActive=0 AND p.ProductID=" + lProductID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                lSupplierID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "p.MainSupplier", "tdProducts p INNER JOIN tdSuppliers s ON p.MainSupplier=s.SupplierID", "s.InActive=0 AND p.ProductID=" + lProductID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lSupplierID == 0)
                     {
                     string sFrom = "tdProductSuppliers ps INNER JOIN tdSuppliers s ON ps.SupplierID=s.SupplierID";
                     string sFilter = "s.InActive=0 AND ps.ProductID=" + lProductID.ToString();
-                    if (1 == Sys.Data.DataMethods.glGetDBCount(oClientInfo, sFrom, sFilter, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth))
-                        lSupplierID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ps.SupplierID", sFrom, sFilter, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                    if (1 == Sys.Data.DataMethods.glGetDBCount(oClientInfo, sFrom, sFilter, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
+                        lSupplierID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ps.SupplierID", sFrom, sFilter, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                 }
 
@@ -320,17 +320,17 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             string sPurName2 = "";
             bool bOut = false;
 
-            lProductID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            lProductID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Only one variant row is read per line, and 0 is used when there is none.
-            lVariantID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "VariantID", "tdPurchaseProposalVariants", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            lVariantID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "VariantID", "tdPurchaseProposalVariants", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // BaseQuantityNeeded is the starting point, so the minimum, bundle and unit rules do
             // not build on a quantity already raised earlier.
-            cQuantityNeeded = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "BaseQuantityNeeded", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), decimal.Zero, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            cQuantityNeeded = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "BaseQuantityNeeded", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), decimal.Zero, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             cTargetQuantity = cQuantityNeeded;
             cBaseQuantity = cQuantityNeeded;
 
-            sBaseUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts", "ProductID=" + lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            sBaseUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts", "ProductID=" + lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             sProductUnit = sBaseUnit;
 
             cConversion = 1;
@@ -338,7 +338,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             //Lieferanten bezogene Daten
             sFilter = "ProductID=" + lProductID.ToString() + " AND SupplierID=" + lSupplierID.ToString();
 
-            oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductSuppliers", sFilter, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductSuppliers", sFilter, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             decimal cPrice = 0;
             decimal cDiscount = 0;
@@ -445,7 +445,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             lTryTargetUnit = 0;
             // The variant is passed to the price lookup only for products with variant prices.
             // Otherwise 0 selects the general price.
-            if (Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID.ToString(), false, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth)) lTryTargetUnit = lVariantID;
+            if (Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID.ToString(), false, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) lTryTargetUnit = lVariantID;
             lRowsAffeted = 0;
 
             //Liefrerantbedingten Preis bestimmen
@@ -464,18 +464,18 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 // used.
                 int lForeignBlanketID = Sys.Tools.DataTypeFunctions.glCInt(Sys.Tools.StringFunctions.Split(sBlanketIDs, ";")[0]);
                 if (lForeignBlanketID != 0)
-                    lBlanketPosID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BlanketOrderProductID", "tdBlanketPurchaseOrderProducts", "ProductID=" + lProductID.ToString() + " AND BlanketOrderID=" + lForeignBlanketID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                    lBlanketPosID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BlanketOrderProductID", "tdBlanketPurchaseOrderProducts", "ProductID=" + lProductID.ToString() + " AND BlanketOrderID=" + lForeignBlanketID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lBlanketPosID != 0)
                     {
-                    bool bUseNewPrice = Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "UseNewPrice", "tdBlanketPurchaseOrderProducts", "BlanketOrderProductID=" + lBlanketPosID.ToString(), false, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                    bool bUseNewPrice = Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "UseNewPrice", "tdBlanketPurchaseOrderProducts", "BlanketOrderProductID=" + lBlanketPosID.ToString(), false, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // Unless the blanket position allows new prices, price and discount are taken
                     // from the purchase order position that opened the blanket order. They
                     // override the supplier prices.
                     if (!bUseNewPrice)
                         {
-                        int lPurchOrderPosID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "InitialPurchaseOrderPosID", "tdBlanketPurchaseOrderProducts", "BlanketOrderProductID=" + lBlanketPosID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
-                        cPrice = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "Price", "tdPurchaseOrderPos", "OrderPosID=" + lPurchOrderPosID.ToString(), decimal.Zero, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
-                        cDiscount = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "Discount", "tdPurchaseOrderPos", "OrderPosID=" + lPurchOrderPosID.ToString(), decimal.Zero, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                        int lPurchOrderPosID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "InitialPurchaseOrderPosID", "tdBlanketPurchaseOrderProducts", "BlanketOrderProductID=" + lBlanketPosID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        cPrice = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "Price", "tdPurchaseOrderPos", "OrderPosID=" + lPurchOrderPosID.ToString(), decimal.Zero, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        cDiscount = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "Discount", "tdPurchaseOrderPos", "OrderPosID=" + lPurchOrderPosID.ToString(), decimal.Zero, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         }
                     }
                 }
@@ -500,7 +500,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 bOut = true;
 
             //Variantenmenge auf dem Pos auch raufsetzen
-            if (Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdPurchaseProposalVariants", "ProposalID=" + lProposalID.ToString(), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth) == 1)
+            if (Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdPurchaseProposalVariants", "ProposalID=" + lProposalID.ToString(), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == 1)
                 Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdPurchaseProposalVariants",
                                                  "BaseQuantity=" + Sys.Tools.DataTypeFunctions.Str(cBaseQuantity)
                                                  + ",Quantity=" + Sys.Tools.DataTypeFunctions.Str(cTargetQuantity)
@@ -508,7 +508,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
             // eventuell unterschreiten des Mindestbestellwertes beim Batch mit
             // diesem neuen Lieferanten und Produkt aktualisieren
-            lBatchID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BatchID", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            lBatchID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BatchID", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // The supplier, quantity or price of the line may have changed, so the shortfall
             // against the minimum order value is recomputed for the whole batch.
@@ -559,13 +559,13 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             string sOut = "DifferenceMinOrderValue=null";
 
             // Mindestbestellmenge aus Stammdaten holen
-            decimal cMinOrderValue = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "MinOrderValue", "tdSuppliers", "SupplierID=" + lSupplierID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            decimal cMinOrderValue = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "MinOrderValue", "tdSuppliers", "SupplierID=" + lSupplierID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (cMinOrderValue > decimal.Zero)
                 {
                 // Mindestbestellwert aus der Währung des Lieferanten umrechnen
                 string sCurrUnit = "";
-                sCurrUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CurrencyUnit", "tdSuppliers", "SupplierID=" + lSupplierID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                sCurrUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CurrencyUnit", "tdSuppliers", "SupplierID=" + lSupplierID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // The minimum order value is kept in the supplier's currency and is converted at
                 // the booking date so it matches the converted line values.
                 cMinOrderValue = Sys.Main.Currencies.gcCurrConvert(oClientInfo, cMinOrderValue, oClientInfo.oClientProperties.dtBookingDate, sCurrUnit, 0d, "", 0d, true);
@@ -598,7 +598,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
         /// </summary>
         public static bool gbRefreshPrice(Sys.Data.ClientInfo oClientInfo, int lProposalID)
             {
-            Sys.Data.Recordset oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            Sys.Data.Recordset oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Without a proposal row there is nothing to price.
             if (oRS.EOF) return false;
@@ -613,15 +613,15 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
             int lBlanketOrderPositionID = oRS.get_Item("BlanketOrderProductID").lValue;
 
-            int lSupplierID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "SupplierID", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
-            lProductID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
-            lVariantID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "VariantID", "tdPurchaseProposalVariants", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            int lSupplierID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "SupplierID", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            lProductID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            lVariantID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "VariantID", "tdPurchaseProposalVariants", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-            cBaseQuantity = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "BaseQuantity", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), decimal.Zero, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            cBaseQuantity = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "BaseQuantity", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), decimal.Zero, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             cTargetQuantity = cBaseQuantity;
 
-            sBaseUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts", "ProductID=" + lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            sBaseUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts", "ProductID=" + lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sTBaseUnit = sBaseUnit;
             cConversion = 1;
@@ -629,7 +629,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             //Lieferanten bezogene Daten
             sFilter = "ProductID=" + lProductID.ToString() + " AND SupplierID=" + lSupplierID.ToString();
 
-            oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductSuppliers", sFilter, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductSuppliers", sFilter, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             cPrice = 0;
             cDiscount = 0;
@@ -687,22 +687,22 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
             // A variant-specific tier is preferred. If none exists, the tier for VariantID 0
             // applies to all variants.
-            oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdProductSupplierPrices", sLoopFilter + " AND VariantID=" + (lVariantID).ToString(), "", "Quantity DESC", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdProductSupplierPrices", sLoopFilter + " AND VariantID=" + (lVariantID).ToString(), "", "Quantity DESC", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRS.EOF)
                 cPrice = oRS.get_Fields("Price").cValue;
             else
                 {
-                oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdProductSupplierPrices", sLoopFilter + " AND VariantID=" + (0).ToString(), "", "Quantity DESC", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdProductSupplierPrices", sLoopFilter + " AND VariantID=" + (0).ToString(), "", "Quantity DESC", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!oRS.EOF)
                     cPrice = oRS.get_Fields("Price").cValue;
                 }
 
-            oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductSupplierDiscounts", sLoopFilter + " AND VariantID=" + lVariantID.ToString(), "", "Quantity DESC", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductSupplierDiscounts", sLoopFilter + " AND VariantID=" + lVariantID.ToString(), "", "Quantity DESC", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRS.EOF)
                 cDiscount = oRS.get_Fields("Discount").cValue;
             else
                 {
-                oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductSupplierDiscounts", sLoopFilter + " AND VariantID=" + (0).ToString(), "", "Quantity DESC", Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                oRS = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductSupplierDiscounts", sLoopFilter + " AND VariantID=" + (0).ToString(), "", "Quantity DESC", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!oRS.EOF)
                     cDiscount = oRS.get_Fields("Discount").cValue;
                 }
@@ -725,12 +725,12 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             // prices. The same rule applies when a supplier is set.
             if (lBlanketOrderPositionID != 0)
                 {
-                bool bUseNewPrice = Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "UseNewPrice", "tdBlanketPurchaseOrderProducts", "BlanketOrderProductID=" + lBlanketOrderPositionID.ToString(), false, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                bool bUseNewPrice = Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "UseNewPrice", "tdBlanketPurchaseOrderProducts", "BlanketOrderProductID=" + lBlanketOrderPositionID.ToString(), false, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!bUseNewPrice)
                     {
-                    int lPurchOrderPosID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "InitialPurchaseOrderPosID", "tdBlanketPurchaseOrderProducts", "BlanketOrderProductID=" + lBlanketOrderPositionID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
-                    cPrice = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "Price", "tdPurchaseOrderPos", "OrderPosID=" + lPurchOrderPosID.ToString(), decimal.Zero, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
-                    cDiscount = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "Discount", "tdPurchaseOrderPos", "OrderPosID=" + lPurchOrderPosID.ToString(), decimal.Zero, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                    int lPurchOrderPosID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "InitialPurchaseOrderPosID", "tdBlanketPurchaseOrderProducts", "BlanketOrderProductID=" + lBlanketOrderPositionID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    cPrice = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "Price", "tdPurchaseOrderPos", "OrderPosID=" + lPurchOrderPosID.ToString(), decimal.Zero, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    cDiscount = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "Discount", "tdPurchaseOrderPos", "OrderPosID=" + lPurchOrderPosID.ToString(), decimal.Zero, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                 }
 
@@ -782,7 +782,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 sFilter = "ProductID=" + oBatchPos.lProductID.ToString() + " AND Unit=" + Sys.Data.DataTools.gsStr2Sql(sUnitFrom);
                 // The default -1 marks a unit with no conversion row, and the method then reports
                 // failure. A stored factor of 0 is treated as 1.
-                cConversion = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", sFilter, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                cConversion = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", sFilter, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (cConversion < 0)
                     return false;
 
@@ -800,7 +800,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 // The factor goes first from the source unit to the base unit, then from the base
                 // unit to the target unit by division. Example: box = 12 pieces, pack = 4 pieces,
                 // so 12 / 4 = 3 packs per box.
-                try { cConversion = cConversion / Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", sFilter, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth); }
+                try { cConversion = cConversion / Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", sFilter, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); }
                 catch { }
                 // A missing target unit returns -1 from the lookup, which makes the factor
                 // negative and ends the conversion with false. A division by a stored 0 is caught
@@ -816,10 +816,10 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             sFilter = "ProductID=" + oBatchPos.lProductID.ToString() + " AND Unit=" + Sys.Data.DataTools.gsStr2Sql(sUnitTo);
             // The decimals of the target unit apply. Without a unit row (-1), the product's base
             // decimals are used.
-            lDecimals = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "UnitDecimals", "tdProductUnits", sFilter, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            lDecimals = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "UnitDecimals", "tdProductUnits", sFilter, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lDecimals == -1)
-                lDecimals = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BaseDecimals", "tdProducts", "ProductID=" + oBatchPos.lProductID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+                lDecimals = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BaseDecimals", "tdProducts", "ProductID=" + oBatchPos.lProductID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // The quantity of the passed line is changed in place and is not written to the
             // database.
@@ -894,7 +894,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
         public static int glGetBatchDivisionNr(Sys.Data.ClientInfo oClientInfo, int lBatchID)
             {
-            Sys.Data.PublicEnums.wfEnumDataSources eBoth = Sys.Data.PublicEnums.wfEnumDataSources.wfBoth;
+            Sys.Data.PublicEnums.wfEnumDataSources eBoth = Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData;
             bool bOut = Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "AllDivisions", "tdPurchaseProposalBatches", "BatchID=" + lBatchID.ToString(), false, eBoth);
             // Batches for all divisions return division 0.
             if (bOut)
@@ -908,7 +908,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
         public static int glGetProposalDivisionNr(Sys.Data.ClientInfo oClientInfo, int lProposalID)
             {
             // A proposal without a batch gives batch 0, which leads to division 0.
-            int lBatchID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BatchID", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBoth);
+            int lBatchID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "BatchID", "tdPurchaseProposals", "ProposalID=" + lProposalID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return glGetBatchDivisionNr(oClientInfo, lBatchID);
             }

@@ -120,7 +120,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             sFilter = oProps.get_sProp("Clause", "");
             sOrder = oProps.get_sProp("Order", "");
 
-            rs = grsGetDBRecordset(oClientInfo, sFields, sTables, sFilter, "", sOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceUser);
+            rs = grsGetDBRecordset(oClientInfo, sFields, sTables, sFilter, "", sOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             sMessage = "";
 
             oProps.set_Prop("Recordset", rs);
@@ -226,9 +226,9 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                     {
                         if (oParams.bCombineVariants)
                         {
-                            bRefreshRecordset = gbGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lLastProductID, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceUser);
+                            bRefreshRecordset = gbGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lLastProductID, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-                            if (gbGetDBValue(oClientInfo, "pt.IsResourceList", "tdProductTypes pt INNER JOIN tdProducts p ON pt.ProductTypeID=p.ProductType", "p.ProductID=" + lLastProductID, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceUser))
+                            if (gbGetDBValue(oClientInfo, "pt.IsResourceList", "tdProductTypes pt INNER JOIN tdProducts p ON pt.ProductTypeID=p.ProductType", "p.ProductID=" + lLastProductID, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                                 if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "OrderSplitComponentVariantPos")) bRefreshRecordset = true;
                         }
                         else
@@ -255,7 +255,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                     if (!gbSetProduct(oClientInfo, oLastOrder, oLastPos, lLastProductID, false))
                     {
                         oClientInfo.oErrors.bAdd(0, "Fehler beim Setzen des Artikels " + lLastProductID, "",
-                            dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrTypeXYZAlreadyExistsInTableU, 0);
+                            dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         return 0;
                     }
                     oLastPos.oMember.set_Prop("DeliveryDate", dtLastDeliveryDate);
@@ -291,7 +291,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 if (rs.get_Fields("HasVariants").lValue != 0)
                 {
                     rs2 = grsGetDBRecordset(oClientInfo, "VariantID,BaseQuantity", "tdPurchaseProposalVariants", "ProposalID=" + rs.get_Fields("ProposalID").lValue,
-                                                        "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceUser);
+                                                        "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!rs2.EOF)
                     {
@@ -325,7 +325,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 int lRefCount = 0;
                 int lOrderPosID = 0;
                 rs2 = grsGetDBRecordset(oClientInfo, "ReferenceType,ReferenceID", "tdPurchaseProposalReferences", "ProposalID=" + rs.get_Fields("ProposalID").lValue,
-                                                    "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceUser);
+                                                    "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rs2.EOF)
                 {
                     bNewVariant = false;
@@ -359,11 +359,11 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 {
                     int lProjectID = 0;
                     // #93888 scl - Projekt aus Auftragsposition nur zuordnen wenn Menge 1:1 stimmt
-                    decimal cOrderedQuantity = gcGetDBValue(oClientInfo, "BaseQuantity", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceUser);
+                    decimal cOrderedQuantity = gcGetDBValue(oClientInfo, "BaseQuantity", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (cOrderedQuantity == oLastPos.oMember.get_cProp("BaseQuantity"))
                     {
-                        int lOrderID = glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceUser);
-                        lProjectID = glGetDBValue(oClientInfo, "ProjectID", "tdSalesOrders", "OrderID=" + lOrderID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceUser);
+                        int lOrderID = glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        lProjectID = glGetDBValue(oClientInfo, "ProjectID", "tdSalesOrders", "OrderID=" + lOrderID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     if (lProjectID != 0)
                     {
@@ -392,7 +392,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
 
                 sBatchNumber = gsGetDBValue(oClientInfo, "max(BatchDesc)", "tdPurchaseProposalOrderBatches", "UserName = " + gs2Sql(oClientInfo.oClientProperties.sCurrentUser) +
-                                                    " AND CreationDate = " + gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceUser);
+                                                    " AND CreationDate = " + gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (bIsNullOrEmpty(sBatchNumber))
                     sBatchNumber = "001";
@@ -443,7 +443,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             if (!gbSetSupplier(oClientInfo, oOrder, lSupplierID))
             {
                 oClientInfo.oErrors.bAdd(0, "Lieferant " + lSupplierID + " konnte nicht gesetzt werden", "",
-                                        dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrTypeXYZAlreadyExistsInTableU, 0);
+                                        dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return null;
             }
 
@@ -630,7 +630,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 if (lOrderID == 0)
                 {
                     oClientInfo.oErrors.bAdd(0, oOrder.oMember.get_sProp("SupplierNumber") + ": " + oOrder.oMember.get_sProp("Message"), "",
-                        dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrTypeSaveErrorU, 0);
+                        dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
                     oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
                     return false;

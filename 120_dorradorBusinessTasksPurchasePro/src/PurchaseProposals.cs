@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			lBatchID=ProposalBatches.glCreateProposalBatch(oClientInfo,1,0);
 		if(lBatchID==0)
 		{
-			oClientInfo.oErrors.bAdd(0,"Fehler beim Erzeugen des Dispostapels","",wfEnumErrorTypes.wfErrCritical);
+			oClientInfo.oErrors.bAdd(0,"Fehler beim Erzeugen des Dispostapels","",wfEnumErrorTypes.wfErrorTypeError);
 			return false;
 		}
 
@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 	/// </summary>
 	internal static bool mbProposeProduct(ClientInfo oClientInfo, ProposalParams oParams, int lProductID, int lBatchID)
 	{
-		bool bVariants=DataMethods.gbDBExists(oClientInfo,"Mandetory","tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID","ProductID="+lProductID.ToString()+" AND Mandetory=-1",wfEnumDataSources.wfCSDataBase);
+		bool bVariants=DataMethods.gbDBExists(oClientInfo,"Mandetory","tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID","ProductID="+lProductID.ToString()+" AND Mandetory=-1",wfEnumDataSources.wfDataSourceData);
 		DynamicObject oDynEvent=new DynamicObject();
 		oDynEvent.set_Prop("ProductID",lProductID);
 		oDynEvent.set_Prop("Variants",bVariants);
@@ -113,16 +113,16 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		if(SysEvents.gbRaiseBeforeEventObject(oClientInfo,"PurchaseProposals","GetPurchaseProposalType","",oDynEvent))
 			sField=oDynEvent.get_sProp("FieldProposalType","");
 
-		int lPurchaseProposalType=DataMethods.glGetDBValue(oClientInfo,sField,"tdProducts","ProductID="+lProductID.ToString(),0,wfEnumDataSources.wfCSDataBase);
+		int lPurchaseProposalType=DataMethods.glGetDBValue(oClientInfo,sField,"tdProducts","ProductID="+lProductID.ToString(),0,wfEnumDataSources.wfDataSourceData);
 		bool bExtra=false;
 		// Types 3 and 4, or any reorder level at product level, mean every main variant is
 		// proposed. Otherwise only variants with their own reorder level are proposed, plus
 		// variants that have planned demand.
 		if(lPurchaseProposalType==3 || lPurchaseProposalType==4)
 			bExtra=true;
-		else if(0!=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProducts","ProductID="+lProductID.ToString(),(decimal) 0,wfEnumDataSources.wfCSDataBase))
+		else if(0!=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProducts","ProductID="+lProductID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData))
 			bExtra=true;
-		else if(0!=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProductStockNotifications","VariantID=0 AND ProductID="+lProductID.ToString(),(decimal) 0,wfEnumDataSources.wfCSDataBase))
+		else if(0!=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProductStockNotifications","VariantID=0 AND ProductID="+lProductID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData))
 			bExtra=true;
 		// Sub-variants that share stock with a main variant are skipped; their stock is handled
 		// through the main variant.
@@ -131,11 +131,11 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		Recordset rsVariants;
 		if(bExtra)
 		{
-			rsVariants=DataMethods.grsGetDBRecordset(oClientInfo,"VariantID","tdProductVariants","ProductID="+lProductID.ToString()+" AND "+sReleasesStockClauseLeft,"","",wfEnumDataSources.wfCSDataBase);
+			rsVariants=DataMethods.grsGetDBRecordset(oClientInfo,"VariantID","tdProductVariants","ProductID="+lProductID.ToString()+" AND "+sReleasesStockClauseLeft,"","",wfEnumDataSources.wfDataSourceData);
 		}
 		else
 		{
-			rsVariants=DataMethods.grsGetDBRecordset(oClientInfo,"VariantID","tdProductVariants","ProductID="+lProductID.ToString()+" AND "+sReleasesStockClauseLeft+" AND (StockNotification>0 OR EXISTS(SELECT *  FROM tdProductStockNotifications sn WHERE sn.ProductID="+lProductID.ToString()+" AND sn.VariantID=tdProductVariants.VariantID AND sn.StockNotification>0))","","",wfEnumDataSources.wfCSDataBase);
+			rsVariants=DataMethods.grsGetDBRecordset(oClientInfo,"VariantID","tdProductVariants","ProductID="+lProductID.ToString()+" AND "+sReleasesStockClauseLeft+" AND (StockNotification>0 OR EXISTS(SELECT *  FROM tdProductStockNotifications sn WHERE sn.ProductID="+lProductID.ToString()+" AND sn.VariantID=tdProductVariants.VariantID AND sn.StockNotification>0))","","",wfEnumDataSources.wfDataSourceData);
 		}
 		bool bResult;
 		bool bVariantCount=false;
@@ -152,7 +152,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			return bVariantCount;
 
 		// Abnehmer
-		rsVariants=DataMethods.grsGetDBRecordset(oClientInfo,"DISTINCT(VariantID)","tdProductPlanning","ProductID="+lProductID.ToString(),"","",wfEnumDataSources.wfCSDataBase);
+		rsVariants=DataMethods.grsGetDBRecordset(oClientInfo,"DISTINCT(VariantID)","tdProductPlanning","ProductID="+lProductID.ToString(),"","",wfEnumDataSources.wfDataSourceData);
 		while(!rsVariants.EOF)
 		{
 			bResult=mbProposeProductVariant(oClientInfo,oParams,lProductID,rsVariants.get_Fields("VariantID").lValue,lBatchID);
@@ -234,9 +234,9 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		{
 			if(!oParams.bAllDivisions)
 			{
-				cStockNotification=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID=0 AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfCSDataBase);
-				cStockNotificationMax=DataMethods.gcGetDBValue(oClientInfo,"StockNotificationMax","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID=0 AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfCSDataBase);
-				bNoStockNotification=DataMethods.gbGetDBValue(oClientInfo,"NoStockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID=0 AND DivisionNr="+lDivisionNr.ToString(),false,wfEnumDataSources.wfCSDataBase);
+				cStockNotification=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID=0 AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				cStockNotificationMax=DataMethods.gcGetDBValue(oClientInfo,"StockNotificationMax","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID=0 AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				bNoStockNotification=DataMethods.gbGetDBValue(oClientInfo,"NoStockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID=0 AND DivisionNr="+lDivisionNr.ToString(),false,wfEnumDataSources.wfDataSourceData);
 			}
 		}
 		else
@@ -245,16 +245,16 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				return false;
 			if(!oParams.bAllDivisions)
 			{
-				cStockNotification=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfCSDataBase);
-				cStockNotificationMax=DataMethods.gcGetDBValue(oClientInfo,"StockNotificationMax","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfCSDataBase);
-				bNoStockNotification=DataMethods.gbGetDBValue(oClientInfo,"NoStockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),false,wfEnumDataSources.wfCSDataBase);
+				cStockNotification=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				cStockNotificationMax=DataMethods.gcGetDBValue(oClientInfo,"StockNotificationMax","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				bNoStockNotification=DataMethods.gbGetDBValue(oClientInfo,"NoStockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),false,wfEnumDataSources.wfDataSourceData);
 			}
 			// Fallback order for levels: division row, then variant row, then product row. A
 			// stored 0 always means "not set".
 			if(cStockNotification==(decimal) 0)
-				cStockNotification=DataMethods.glGetDBValue(oClientInfo,"StockNotification","tdProductVariants","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString(),0,wfEnumDataSources.wfCSDataBase);
+				cStockNotification=DataMethods.glGetDBValue(oClientInfo,"StockNotification","tdProductVariants","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString(),0,wfEnumDataSources.wfDataSourceData);
 			if(cStockNotificationMax==(decimal) 0)
-				cStockNotificationMax=DataMethods.glGetDBValue(oClientInfo,"StockNotificationMax","tdProductVariants","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString(),0,wfEnumDataSources.wfCSDataBase);
+				cStockNotificationMax=DataMethods.glGetDBValue(oClientInfo,"StockNotificationMax","tdProductVariants","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString(),0,wfEnumDataSources.wfDataSourceData);
 		}
 		if(cStockNotification==(decimal) 0)
 			cStockNotification=rsProductInfo.get_Fields("StockNotification").cValue;
@@ -275,7 +275,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		{
 			if(!GeneralProperties.gbGetGeneralProperty(oClientInfo,"AllowStockNotificationOnNonStockProducts",false,0,0))
 			{
-				string sIsStock=DataMethods.gsGetDBValueCache(oClientInfo,"IsStock","tdProductTypes","ProductTypeID="+lProductType.ToString(),"",wfEnumDataSources.wfCSDataBase);
+				string sIsStock=DataMethods.gsGetDBValueCache(oClientInfo,"IsStock","tdProductTypes","ProductTypeID="+lProductType.ToString(),"",wfEnumDataSources.wfDataSourceData);
 				bool bIsStock=DataTypeFunctions.gbCBool(sIsStock);
 				if(!bIsStock)
 				{
@@ -285,12 +285,12 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			}
 		}
 
-		decimal cStock=DataMethods.gcGetDBValue(oClientInfo,"Stock","tdProductStockInfo","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+		decimal cStock=DataMethods.gcGetDBValue(oClientInfo,"Stock","tdProductStockInfo","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 		if(lVariantID!=0)
 		{
 			// A variant that is the main variant of others takes its stock across all warehouses,
 			// which covers the shared stock.
-			if(DataMethods.gbDBExists(oClientInfo,"VariantID","tdProductVariants","MainVariantID<>VariantID AND MainVariantID="+lVariantID.ToString(),wfEnumDataSources.wfCSDataBase))
+			if(DataMethods.gbDBExists(oClientInfo,"VariantID","tdProductVariants","MainVariantID<>VariantID AND MainVariantID="+lVariantID.ToString(),wfEnumDataSources.wfDataSourceData))
 				cStock=StockProductInfo.gcGetWarehouseStock(oClientInfo,lProductID,lVariantID,0,0,true);
 		}
 
@@ -300,7 +300,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			// the product still counts as handled.
 			if(lProposalType!=2)
 				return true;
-			lDefaultWarehouse=DataMethods.glGetDBValue(oClientInfo,"DefaultWarehouse","tdProjects","ProjectID="+oParams.lProjectID.ToString(),0,wfEnumDataSources.wfCSDataBase);
+			lDefaultWarehouse=DataMethods.glGetDBValue(oClientInfo,"DefaultWarehouse","tdProjects","ProjectID="+oParams.lProjectID.ToString(),0,wfEnumDataSources.wfDataSourceData);
 			cStockNotification=(decimal) 0;
 		}
 
@@ -316,7 +316,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			cStock+=cExternalDispo;
 			if(oParams.dtProposalTo!=DataTypeFunctions.dtNull)
 			{
-				decimal cExternalManual=(decimal) DataMethods.glGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning","PlanningType=5 AND ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DeliveryDate>"+oParams.dtProposalTo.gs2Sql(),0,wfEnumDataSources.wfCSDataBase);
+				decimal cExternalManual=(decimal) DataMethods.glGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning","PlanningType=5 AND ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DeliveryDate>"+oParams.dtProposalTo.gs2Sql(),0,wfEnumDataSources.wfDataSourceData);
 				if(cExternalManual>cExternalDispo)
 					cExternalManual=cExternalDispo;
 				cStock-=cExternalManual;
@@ -377,7 +377,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 					sFrom+=" INNER JOIN tdPurchaseProposalBatches PB ON PP.BatchID=PB.BatchID ";
 					sClause+=" AND PB.DivisionNr="+lDivisionNr.ToString();
 				}
-				cProposed=DataMethods.gcGetDBValue(oClientInfo,sField,sFrom,sClause,(decimal) 0,wfEnumDataSources.wfCSDataBase);
+				cProposed=DataMethods.gcGetDBValue(oClientInfo,sField,sFrom,sClause,(decimal) 0,wfEnumDataSources.wfDataSourceData);
 			}
 			else
 				cProposed=BasicProductionMethods.gcGetBaseQuantityOpen(oClientInfo,lProductID,lVariantID,lDivisionNr);
@@ -401,7 +401,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				sFrom+=" INNER JOIN tdPurchaseProposalBatches PB ON PP.BatchID=PB.BatchID ";
 				sClause+=" AND PB.DivisionNr="+lDivisionNr.ToString();
 			}
-			cProposed=DataMethods.gcGetDBValue(oClientInfo,sField,sFrom,sClause,(decimal) 0,wfEnumDataSources.wfCSDataBase);
+			cProposed=DataMethods.gcGetDBValue(oClientInfo,sField,sFrom,sClause,(decimal) 0,wfEnumDataSources.wfDataSourceData);
 		}
 
 		// sClauseProj filters the planning rows for all later demand sums. Events can replace it.
@@ -449,7 +449,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			// In project runs, a variant with no non-zero project planning produces nothing beyond
 			// blanket order items.
 			sClauseNoProject=sClauseProj+" AND Quantity<>0 ";
-			if(!DataMethods.gbDBExists(oClientInfo,"PlanningID","tdProductPlanning",sClauseNoProject,wfEnumDataSources.wfCSDataBase))
+			if(!DataMethods.gbDBExists(oClientInfo,"PlanningID","tdProductPlanning",sClauseNoProject,wfEnumDataSources.wfDataSourceData))
 				return false;
 		}
 
@@ -464,11 +464,11 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			DateTime dtDateTo=DataTypeFunctions.DateAdd("d",lProcurementTime,oClientInfo.oClientProperties.dtBookingDate);
 			if(oParams.dtProposalTo>dtDateTo)
 				dtDateTo=oParams.dtProposalTo;
-			decimal cBlanketPurchaseOrderConfirmed=-DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=1  AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateTo),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+			decimal cBlanketPurchaseOrderConfirmed=-DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=1  AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateTo),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 			// For resource lists this replaces the type 1 figure with planning type 6 rows; it
 			// does not add to it.
 			if(bIsComponent)
-				cBlanketPurchaseOrderConfirmed=-DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=6  AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateTo),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+				cBlanketPurchaseOrderConfirmed=-DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=6  AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateTo),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 
 			decimal cProposal;
 			// Method 1, the fallback, scales the shortfall, while methods 0 and 2 scale only the
@@ -512,7 +512,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
 			// Planning rows of every type are summed here, so this is a net quantity across demand
 			// and supply rows.
-			decimal cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+			decimal cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 
 			decimal cProposalSecure;
 			if(lProposalFactorCalcMethod==0)
@@ -528,7 +528,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			// just after the horizon still triggers an order in time.
 			DateTime dtDateEnd=DataTypeFunctions.DateAdd("d",lProcurementTime+oParams.lSecureDays,oParams.dtProposalTo);
 
-			cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateEnd),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+			cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateEnd),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 
 			decimal cProposal;
 			if(lProposalFactorCalcMethod==0)
@@ -565,7 +565,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				// Demand is short only later in the horizon. The code walks delivery days,
 				// accumulates demand onto the secure figure, and places one proposal lSecureDays
 				// before the first day that goes short, then stops.
-				Recordset rsRelease=DataMethods.grsGetDBRecordset(oClientInfo,"DeliveryDate,SUM(Quantity) AS SumQuantity","tdProductPlanning",sClauseProj+" AND DeliveryDate>"+DataTools.gsDate2Sql(dtDate)+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateEnd),"DeliveryDate","DeliveryDate",wfEnumDataSources.wfCSDataBase);
+				Recordset rsRelease=DataMethods.grsGetDBRecordset(oClientInfo,"DeliveryDate,SUM(Quantity) AS SumQuantity","tdProductPlanning",sClauseProj+" AND DeliveryDate>"+DataTools.gsDate2Sql(dtDate)+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateEnd),"DeliveryDate","DeliveryDate",wfEnumDataSources.wfDataSourceData);
 				while(!rsRelease.EOF)
 				{
 					cProposalSecure+=rsRelease.get_Fields("SumQuantity").cValue*cProposalFactor;
@@ -607,7 +607,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		{
 			// Bedarfsartikel (Tagesplan)
 			DateTime dtDate=DataTypeFunctions.DateAdd("d",oParams.lSecureDays,oClientInfo.oClientProperties.dtBookingDate);
-			decimal cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+			decimal cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 
 			decimal cProposal;
 			if(lProposalFactorCalcMethod==0)
@@ -653,7 +653,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				sWhere=msGetProposalReferences(oClientInfo,lProductID,lVariantID,sWhere,DataTypeFunctions.dtNull,dtDate,oParams.lProjectID);
 
 			DateTime dtDateEnd=DataTypeFunctions.DateAdd("d",lProcurementTime+oParams.lSecureDays,oParams.dtProposalTo);
-			Recordset rsRelease=DataMethods.grsGetDBRecordset(oClientInfo,"DeliveryDate,SUM(Quantity) AS SumQuantity","tdProductPlanning",sClauseProj+" AND DeliveryDate>"+DataTools.gsDate2Sql(dtDate)+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateEnd),"DeliveryDate","DeliveryDate",wfEnumDataSources.wfCSDataBase);
+			Recordset rsRelease=DataMethods.grsGetDBRecordset(oClientInfo,"DeliveryDate,SUM(Quantity) AS SumQuantity","tdProductPlanning",sClauseProj+" AND DeliveryDate>"+DataTools.gsDate2Sql(dtDate)+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateEnd),"DeliveryDate","DeliveryDate",wfEnumDataSources.wfDataSourceData);
 			while(!rsRelease.EOF)
 			{
 				cProposal+=rsRelease.get_Fields("SumQuantity").cValue*cProposalFactor;
@@ -693,7 +693,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			DateTime dtDate=DataTypeFunctions.DateAdd("d",lDays,oClientInfo.oClientProperties.dtBookingDate);
 			dtDate=DataTypeFunctions.DateAdd("d",oParams.lSecureDays,dtDate);
 			// A strict "<" is used because the first weekly bucket starts exactly at dtDate.
-			decimal cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<"+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+			decimal cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<"+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 
 			decimal cProposal;
 			if(lProposalFactorCalcMethod==0)
@@ -735,7 +735,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			// The weekly loop ends at the last planned delivery or the proposal horizon, whichever
 			// is earlier. It runs for at least one week past dtDate, then adds procurement time
 			// and secure days.
-			DateTime dtMaxDelivery=DataMethods.gdtGetDBValue(oClientInfo,"MAX(DeliveryDate)","tdProductPlanning",sClauseProj,new DateTime(0),wfEnumDataSources.wfCSDataBase);
+			DateTime dtMaxDelivery=DataMethods.gdtGetDBValue(oClientInfo,"MAX(DeliveryDate)","tdProductPlanning",sClauseProj,new DateTime(0),wfEnumDataSources.wfDataSourceData);
 			DateTime dtDateEnd;
 			if(DataTypeFunctions.gbDate(dtMaxDelivery))
 			{
@@ -757,7 +757,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			dtDateEnd=DataTypeFunctions.DateAdd("d",lProcurementTime+oParams.lSecureDays,dtDateEnd);
 			for(;dtDate<dtDateEnd;dtDate=DataTypeFunctions.DateAdd("d",7,dtDate))
 			{
-				decimal cWeekRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate>="+DataTools.gsDate2Sql(dtDate)+" AND DeliveryDate<"+DataTools.gsDate2Sql(DataTypeFunctions.DateAdd("d",7,dtDate)),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+				decimal cWeekRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate>="+DataTools.gsDate2Sql(dtDate)+" AND DeliveryDate<"+DataTools.gsDate2Sql(DataTypeFunctions.DateAdd("d",7,dtDate)),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 
 				cProposal+=cWeekRelease*cProposalFactor;
 				cProposal=DataTypeFunctions.gcRound(cProposal,lBaseDecimals,DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
@@ -796,12 +796,12 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				dtDate=oParams.dtProposalTo;
 			// The sign is flipped so confirmed blanket order quantities, stored as negative
 			// planning, reduce the proposal.
-			decimal cRelease=-DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=1  AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+			decimal cRelease=-DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=1  AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 			if(bIsComponent)
-				cRelease-=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=6 AND Quantity<0 AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+				cRelease-=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=6 AND Quantity<0 AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 
 			DateTime dtSecure=DataTypeFunctions.DateAdd("d",oParams.lSecureDays,dtDate);
-			decimal cReleaseMax=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtSecure),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+			decimal cReleaseMax=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtSecure),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 
 			decimal cUsage;
 			if(lProposalType==5)
@@ -874,7 +874,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		if(lProjectID!=0)
 			sWhere=sWhere.gsClauseAnd("ProjectID="+lProjectID.ToString());
 
-		Recordset rsReferences=DataMethods.grsGetDBRecordset(oClientInfo,"PlanningID","tdProductPlanning",sWhere,"","",wfEnumDataSources.wfCSDataBase);
+		Recordset rsReferences=DataMethods.grsGetDBRecordset(oClientInfo,"PlanningID","tdProductPlanning",sWhere,"","",wfEnumDataSources.wfDataSourceData);
 		while(!rsReferences.EOF)
 		{
 			if(sReferences.bIsNotNullOrEmpty())
@@ -933,14 +933,14 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			}
 			else
 			{
-				string sMemo=DataMethods.gsGetDBValue(oClientInfo,"MemoText","tdBasicProductionOrders","OrderID="+lProposalID.ToString(),"",wfEnumDataSources.wfCSDataBase);
+				string sMemo=DataMethods.gsGetDBValue(oClientInfo,"MemoText","tdBasicProductionOrders","OrderID="+lProposalID.ToString(),"",wfEnumDataSources.wfDataSourceData);
 				if(sMemo.bIsNotNullOrEmpty())
 					sMemo+=StringFunctions.vbCrLf()+StringFunctions.vbCrLf();
 
 				FastString sfMemo=new FastString();
 				sfMemo.bAppend(sMemo);
 
-				Recordset rsWriteMemo=DataMethods.grsGetDBRecordset(oClientInfo,"so.OrderNumber, so.Matchcode, sop.Quantity, sop.Unit, sop.ReferenceNumber","tdProductPlanning pp  INNER JOIN tdSalesOrderPos sop ON sop.OrderPosID=pp.OrderPosID  INNER JOIN tdSalesOrders so ON so.OrderID=sop.OrderID","pp.PlanningType=0 AND PlanningID IN ("+StringFunctions.Replace(sSQL,";",",",true)+")","","so.OrderNumber",wfEnumDataSources.wfCSDataBase);
+				Recordset rsWriteMemo=DataMethods.grsGetDBRecordset(oClientInfo,"so.OrderNumber, so.Matchcode, sop.Quantity, sop.Unit, sop.ReferenceNumber","tdProductPlanning pp  INNER JOIN tdSalesOrderPos sop ON sop.OrderPosID=pp.OrderPosID  INNER JOIN tdSalesOrders so ON so.OrderID=sop.OrderID","pp.PlanningType=0 AND PlanningID IN ("+StringFunctions.Replace(sSQL,";",",",true)+")","","so.OrderNumber",wfEnumDataSources.wfDataSourceData);
 				if(rsWriteMemo.EOF)
 					return true;
 
@@ -981,7 +981,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			{
 				if(PPSOrderFunctions.gbGetUsePPSOrders(oClientInfo))
 				{
-					if(!DataMethods.gbDBExists(oClientInfo,"SalesOrderPosID","tdPPSOrders INNER JOIN tdProductPlanning pp ON tdPPSOrders.SalesOrderPosID=pp.OrderPosID","PlanningID="+DataTypeFunctions.glCInt(sID).ToString(),wfEnumDataSources.wfCSDataBase))
+					if(!DataMethods.gbDBExists(oClientInfo,"SalesOrderPosID","tdPPSOrders INNER JOIN tdProductPlanning pp ON tdPPSOrders.SalesOrderPosID=pp.OrderPosID","PlanningID="+DataTypeFunctions.glCInt(sID).ToString(),wfEnumDataSources.wfDataSourceData))
 					{
 						if(sNewIDs.bIsNotNullOrEmpty())
 							sNewIDs+=";";
@@ -990,7 +990,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				}
 				else
 				{
-					if(!DataMethods.gbDBExists(oClientInfo,"SalesOrderPosID","tdProductionOrders po INNER JOIN tdProductPlanning pp ON po.SalesOrderPosID=pp.OrderPosID","PlanningID="+DataTypeFunctions.glCInt(sID).ToString(),wfEnumDataSources.wfCSDataBase))
+					if(!DataMethods.gbDBExists(oClientInfo,"SalesOrderPosID","tdProductionOrders po INNER JOIN tdProductPlanning pp ON po.SalesOrderPosID=pp.OrderPosID","PlanningID="+DataTypeFunctions.glCInt(sID).ToString(),wfEnumDataSources.wfDataSourceData))
 					{
 						if(sNewIDs.bIsNotNullOrEmpty())
 							sNewIDs+=";";
@@ -1012,7 +1012,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 	public static int mlAddProposalItem(ClientInfo oClientInfo, int lBatchID, int lProductID, decimal cQuantity, DateTime dtDeliveryDate, int lSupplierID, int lVariantID, ref int lProducts, ref int lComponents, bool bIsComponent)
 	{
 		int lProposalID;
-		decimal cProposalQuantity=DataMethods.gcGetDBValue(oClientInfo,"ProposalQuantity","tdProducts","ProductID="+lProductID.ToString(),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+		decimal cProposalQuantity=DataMethods.gcGetDBValue(oClientInfo,"ProposalQuantity","tdProducts","ProductID="+lProductID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 
 		DynamicObject oDynEvent=new DynamicObject();
 		oDynEvent.set_Prop("ProductID",lProductID);
@@ -1093,12 +1093,12 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
 	private static bool mbRessourceList(ClientInfo oClientInfo, int lProductID)
 	{
-		bool bProposeAsProduct=DataMethods.gbGetDBValue(oClientInfo,"ProposeAsProduct","tdProducts","ProductID="+lProductID.ToString(),false,wfEnumDataSources.wfCSDataBase);
+		bool bProposeAsProduct=DataMethods.gbGetDBValue(oClientInfo,"ProposeAsProduct","tdProducts","ProductID="+lProductID.ToString(),false,wfEnumDataSources.wfDataSourceData);
 		if(bProposeAsProduct)
 			return false;
 
-		int lProductType=DataMethods.glGetDBValue(oClientInfo,"ProductType","tdProducts","ProductID="+lProductID.ToString(),0,wfEnumDataSources.wfCSDataBase);
-		bool bResult=DataMethods.glGetDBValue(oClientInfo,"IsResourceList","tdProductTypes","ProductTypeID="+lProductType.ToString(),0,wfEnumDataSources.wfCSDataBase)!=0;
+		int lProductType=DataMethods.glGetDBValue(oClientInfo,"ProductType","tdProducts","ProductID="+lProductID.ToString(),0,wfEnumDataSources.wfDataSourceData);
+		bool bResult=DataMethods.glGetDBValue(oClientInfo,"IsResourceList","tdProductTypes","ProductTypeID="+lProductType.ToString(),0,wfEnumDataSources.wfDataSourceData)!=0;
 		return bResult;
 	}
 
@@ -1108,8 +1108,8 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 	private static bool mbExternalProduction(ClientInfo oClientInfo, int lProductID, int lSupplierID)
 	{
 		if(lSupplierID==-1)
-			lSupplierID=DataMethods.glGetDBValue(oClientInfo,"MainSupplier","tdProducts","ProductID="+lProductID.ToString(),0,wfEnumDataSources.wfCSDataBase);
-		return DataMethods.gbGetDBValue(oClientInfo,"ExternalProduction","tdProductSuppliers","ProductID="+lProductID.ToString()+" AND SupplierID="+lSupplierID.ToString(),false,wfEnumDataSources.wfCSDataBase);
+			lSupplierID=DataMethods.glGetDBValue(oClientInfo,"MainSupplier","tdProducts","ProductID="+lProductID.ToString(),0,wfEnumDataSources.wfDataSourceData);
+		return DataMethods.gbGetDBValue(oClientInfo,"ExternalProduction","tdProductSuppliers","ProductID="+lProductID.ToString()+" AND SupplierID="+lSupplierID.ToString(),false,wfEnumDataSources.wfDataSourceData);
 	}
 
 	/// <summary>
@@ -1129,7 +1129,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		bool bDispoOnStock=GeneralProperties.gbGetGeneralProperty(oClientInfo,"PurchaseOrdersMain_HistoricDispoOnStock",false,0,0);
 		if(bDispoOnStock)
 		{
-			bool bIsStock=DataMethods.gbGetDBValue(oClientInfo,"pt.IsStock","tdProducts p  INNER JOIN tdProductTypes pt ON p.ProductType=pt.ProductTypeID","p.ProductID="+lProductID.ToString(),false,wfEnumDataSources.wfCSDataBase);
+			bool bIsStock=DataMethods.gbGetDBValue(oClientInfo,"pt.IsStock","tdProducts p  INNER JOIN tdProductTypes pt ON p.ProductType=pt.ProductTypeID","p.ProductID="+lProductID.ToString(),false,wfEnumDataSources.wfDataSourceData);
 			if(!bIsStock)
 				bDispoOnStock=false;
 		}
@@ -1198,14 +1198,14 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				sWhere="m.ProductID="+lProductID.ToString()+" AND m.MovementDate>="+DataTools.gsDate2Sql(dtPeriodDate1)+" AND m.MovementDate<"+DataTools.gsDate2Sql(dtPeriodDate2)+" AND (sp.MovementType IN (1,13,18) OR (sp.MovementType=16 AND sp.ReferenceEntity='BasicProductionOrders'))";
 				if(lDivisionNr!=0)
 					sWhere=DataTools.gsClauseAnd(sWhere,"m.DivisionNr="+lDivisionNr.ToString());
-				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(m.QuantityRemoved)","tdStockJournalMain m  INNER JOIN tdStockSessionPos sp on m.PosID=sp.PosID",sWhere,(decimal) 0,wfEnumDataSources.wfCSDataBase);
+				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(m.QuantityRemoved)","tdStockJournalMain m  INNER JOIN tdStockSessionPos sp on m.PosID=sp.PosID",sWhere,(decimal) 0,wfEnumDataSources.wfDataSourceData);
 			}
 			else
 			{
 				sWhere="m.ProductID="+lProductID.ToString()+" AND m.MovementDate>="+DataTools.gsDate2Sql(dtPeriodDate1)+" AND m.MovementDate<"+DataTools.gsDate2Sql(dtPeriodDate2)+" AND w.VariantID="+lVariantID.ToString()+" AND (sp.MovementType IN (1,13,18) OR (sp.MovementType=16 AND sp.ReferenceEntity='BasicProductionOrders'))";
 				if(lDivisionNr!=0)
 					sWhere=DataTools.gsClauseAnd(sWhere,"m.DivisionNr="+lDivisionNr.ToString());
-				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(w.QuantityRemoved)","tdStockJournalMain m  INNER JOIN tdStockJournalWarehouse w ON m.JournalMainID=w.JournalMainID  INNER JOIN tdStockSessionPos sp on m.PosID=sp.PosID",sWhere,(decimal) 0,wfEnumDataSources.wfCSDataBase);
+				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(w.QuantityRemoved)","tdStockJournalMain m  INNER JOIN tdStockJournalWarehouse w ON m.JournalMainID=w.JournalMainID  INNER JOIN tdStockSessionPos sp on m.PosID=sp.PosID",sWhere,(decimal) 0,wfEnumDataSources.wfDataSourceData);
 			}
 		}
 		else
@@ -1215,14 +1215,14 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				sWhere="SalesPeriod="+lPeriod.ToString()+" AND ProductID="+lProductID.ToString()+" AND (CombinationsMark=0 OR CombinationsMark=2)";
 				if(lDivisionNr!=0)
 					sWhere=DataTools.gsClauseAnd(sWhere,"DivisionNr="+lDivisionNr.ToString());
-				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdStatSalesProducts",sWhere,(decimal) 0,wfEnumDataSources.wfCSDataBase);
+				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdStatSalesProducts",sWhere,(decimal) 0,wfEnumDataSources.wfDataSourceData);
 			}
 			else
 			{
 				sWhere="s.SalesPeriod="+lPeriod.ToString()+" AND s.ProductID="+lProductID.ToString()+" AND (s.CombinationsMark=0 OR s.CombinationsMark=2) AND v.VariantID="+lVariantID.ToString();
 				if(lDivisionNr!=0)
 					sWhere=DataTools.gsClauseAnd(sWhere,"s.DivisionNr="+lDivisionNr.ToString());
-				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(v.BaseQuantity)","tdStatSalesDetail s  inner join tdSalesOrderPosVariants v on s.OrderPosID=v.OrderPosID",sWhere,(decimal) 0,wfEnumDataSources.wfCSDataBase);
+				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(v.BaseQuantity)","tdStatSalesDetail s  inner join tdSalesOrderPosVariants v on s.OrderPosID=v.OrderPosID",sWhere,(decimal) 0,wfEnumDataSources.wfDataSourceData);
 			}
 		}
 		return cHistoricQuantity;
@@ -1258,7 +1258,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		string sWhere="ProductID="+lProductID.ToString()+" AND SalesPeriod>="+lPeriodStart.ToString()+" AND SalesPeriod<="+lPeriodEnd.ToString();
 		if(lDivisionNr>0)
 			sWhere=sWhere.gsClauseAnd("DivisionNr="+lDivisionNr.ToString());
-		cQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(QuantityBudget)","tdBudgetSalesProducts",sWhere,(decimal) 0,wfEnumDataSources.wfCSDataBase);
+		cQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(QuantityBudget)","tdBudgetSalesProducts",sWhere,(decimal) 0,wfEnumDataSources.wfDataSourceData);
 
 		oDynEvent.set_Prop("PeriodStart",lPeriodStart);
 		oDynEvent.set_Prop("PeriodEnd",lPeriodEnd);
@@ -1276,15 +1276,15 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			if(mbPPS(oClientInfo))
 			{
 				if(PPSOrderFunctions.gbGetUsePPSOrders(oClientInfo))
-					return DataMethods.gcGetDBValue(oClientInfo,"BaseQuantity","tdPPSProposals","PPSProposalID="+lProposalID.ToString(),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+					return DataMethods.gcGetDBValue(oClientInfo,"BaseQuantity","tdPPSProposals","PPSProposalID="+lProposalID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 				else
-					return DataMethods.gcGetDBValue(oClientInfo,"Quantity","tdProductionProposals","ProposalID="+lProposalID.ToString(),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+					return DataMethods.gcGetDBValue(oClientInfo,"Quantity","tdProductionProposals","ProposalID="+lProposalID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 			}
 			else
-				return DataMethods.gcGetDBValue(oClientInfo,"BaseQuantity","tdBasicProductionOrders","OrderID="+lProposalID.ToString(),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+				return DataMethods.gcGetDBValue(oClientInfo,"BaseQuantity","tdBasicProductionOrders","OrderID="+lProposalID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 		}
 		else
-			return DataMethods.gcGetDBValue(oClientInfo,"BaseQuantity","tdPurchaseProposals","ProposalID="+lProposalID.ToString(),(decimal) 0,wfEnumDataSources.wfCSDataBase);
+			return DataMethods.gcGetDBValue(oClientInfo,"BaseQuantity","tdPurchaseProposals","ProposalID="+lProposalID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
 	}
 
 	private static bool mbPPS(ClientInfo oClientInfo)
@@ -1305,19 +1305,19 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			sClause=sClause.gsClauseAnd("DeliveryDate<="+dtProposalTo.gs2Sql());
 		else
 			sClause=sClause.gsClauseAnd("DeliveryDate<="+oClientInfo.oClientProperties.dtBookingDate.gs2Sql());
-		rsReleases=DataMethods.grsGetDBRecordset(oClientInfo,"OrderPosID, DeliveryDate, Quantity","tdProductPlanning",sClause,"","DeliveryDate",wfEnumDataSources.wfCSDataBase);
+		rsReleases=DataMethods.grsGetDBRecordset(oClientInfo,"OrderPosID, DeliveryDate, Quantity","tdProductPlanning",sClause,"","DeliveryDate",wfEnumDataSources.wfDataSourceData);
 
 		bool bChanged=false;
 		while(!rsReleases.EOF)
 		{
 			int lProposalID;
 			bool bExists=false;
-			int lBlanketOrderProductID=DataMethods.glGetDBValue(oClientInfo,"BlanketOrderProductID","tdBlanketPurchaseOrderProductPos","ProductPosID="+rsReleases.get_Item("OrderPosID").lValue.ToString(),0,wfEnumDataSources.wfCSDataBase);
+			int lBlanketOrderProductID=DataMethods.glGetDBValue(oClientInfo,"BlanketOrderProductID","tdBlanketPurchaseOrderProductPos","ProductPosID="+rsReleases.get_Item("OrderPosID").lValue.ToString(),0,wfEnumDataSources.wfDataSourceData);
 			if(lBlanketOrderProductID!=0)
-				bExists=DataMethods.gbDBExists(oClientInfo,"ProposalID","tdPurchaseProposals","BlanketOrderProductID="+lBlanketOrderProductID.ToString()+" AND DeliveryDate="+rsReleases.get_Item("DeliveryDate").dtValue.gs2Sql()+" AND ProcessDate IS NULL",wfEnumDataSources.wfCSDataBase);
+				bExists=DataMethods.gbDBExists(oClientInfo,"ProposalID","tdPurchaseProposals","BlanketOrderProductID="+lBlanketOrderProductID.ToString()+" AND DeliveryDate="+rsReleases.get_Item("DeliveryDate").dtValue.gs2Sql()+" AND ProcessDate IS NULL",wfEnumDataSources.wfDataSourceData);
 			if(!bExists)
 			{
-				int lSupplierID=DataMethods.glGetDBValue(oClientInfo,"SupplierID","tdBlanketPurchaseOrderProductPos bopp  INNER JOIN tdBlanketPurchaseOrders bo ON bopp.BlanketOrderID=bo.BlanketOrderID","bopp.ProductPosID="+rsReleases.get_Item("OrderPosID").lValue.ToString(),0,wfEnumDataSources.wfCSDataBase);
+				int lSupplierID=DataMethods.glGetDBValue(oClientInfo,"SupplierID","tdBlanketPurchaseOrderProductPos bopp  INNER JOIN tdBlanketPurchaseOrders bo ON bopp.BlanketOrderID=bo.BlanketOrderID","bopp.ProductPosID="+rsReleases.get_Item("OrderPosID").lValue.ToString(),0,wfEnumDataSources.wfDataSourceData);
 
 				// The quantity is negated because releases are stored as negative planning.
 				lProposalID=ProposalBatches.glAddProposalItem(oClientInfo,lBatchID,lProductID,-rsReleases.get_Item("Quantity").cValue,rsReleases.get_Item("DeliveryDate").dtValue,lSupplierID,lVariantID);

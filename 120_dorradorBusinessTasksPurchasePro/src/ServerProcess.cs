@@ -193,7 +193,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 // than processing items without a batch.
                 if (lBatchID == 0)
                 {
-                    oClientInfo.oErrors.bAdd(0, "Fehler beim Erzeugen des Dispostapels", "", PublicEnums.wfEnumErrorTypes.wfErrorError, 0);
+                    oClientInfo.oErrors.bAdd(0, "Fehler beim Erzeugen des Dispostapels", "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -313,7 +313,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                     var rsProposals = DataMethods.grsGetDBRecordsetPage(oClientInfo, 1, oPropParams.lComponents, "pp.PPSProposalID,PPSOrderID"
                                                                       , "tdPPSProposals pp LEFT JOIN tdPPSProposalOrders ppo ON pp.PPSProposalID=ppo.PPSProposalID"
                                                                       , "CreationUser=" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), "", "CreationDate DESC"
-                                                                      , PublicEnums.wfEnumDataSources.wfSourceCopy);
+                                                                      , PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!rsProposals.EOF)
                     {
                         if (rsProposals["PPSOrderID"].lValue > 0)

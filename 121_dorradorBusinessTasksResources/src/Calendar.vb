@@ -120,7 +120,7 @@ Public Class Calendar
         Dim lTaskID As Integer
 
         sMainClause = "PlanningID=" & Me.PlanningID(moClientInfo)
-        lTaskID = DataMethods.glGetDBValue(moClientInfo, "EntityMasterID", "tdResourcePlannings", sMainClause, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+        lTaskID = DataMethods.glGetDBValue(moClientInfo, "EntityMasterID", "tdResourcePlannings", sMainClause, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         ' -1 means the plan has no row, so the task is left unchanged.
         If lTaskID = -1 Then
@@ -207,7 +207,7 @@ Public Class Calendar
 
             ' Semicolons become commas, so "3;5" and "3,5" give the same list.
             sNewResourceIDs = StringFunctions.Replace(sNewResourceIDs, ";", ",", True)
-            lPlanningID = DataMethods.glGetDBValue(oClientInfo, "ResourcePlanningID", "tsTasks", "taskID=" & lTaskID, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            lPlanningID = DataMethods.glGetDBValue(oClientInfo, "ResourcePlanningID", "tsTasks", "taskID=" & lTaskID, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             ' A task without a planning returns False and nothing is changed.
             If lPlanningID = -1 Then
                 Exit Function
@@ -288,7 +288,7 @@ Public Class Calendar
 
 
             'holen resourcetype fur MA
-            lResourceTypeID = DataMethods.glGetDBValue(oClientInfo, "*", "tdResourceTypes", "ResourceTypeDesc=" & Sys.Data.Extensions.gs2Sql(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Mitarbeiter")), -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            lResourceTypeID = DataMethods.glGetDBValue(oClientInfo, "*", "tdResourceTypes", "ResourceTypeDesc=" & Sys.Data.Extensions.gs2Sql(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Mitarbeiter")), -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             ' The type is looked up and, if missing, created under the translated name. Lookup and
             ' insert therefore use the same text for the current language.
@@ -333,7 +333,7 @@ Public Class Calendar
 
             ' The reminder is read by ResourcePlanningID, so this must follow the link above.
             ' Date.MinValue is written when no value is found.
-            dtReminder = DataMethods.gdtGetDBValue(oClientInfo, "ReminderDate", "tsTasks", "ResourcePlanningID=" & lPlanningID, Date.MinValue, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            dtReminder = DataMethods.gdtGetDBValue(oClientInfo, "ReminderDate", "tsTasks", "ResourcePlanningID=" & lPlanningID, Date.MinValue, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             sSql = "UPDATE tdResourceAllocation SET AllocationReminderDate= " & Sys.Data.DataTools.gsDateTime2Sql(dtReminder) & " WHERE AllocationPlanID=" & lPlanningID
             DataMethods2.glDBExecute(oClientInfo, sSql)
 
@@ -363,7 +363,7 @@ Public Class Calendar
 
         Try
 
-            lPlanningID = DataMethods.glGetDBValue(oClientInfo, "ResourcePlanningID", "tsTasks", "taskID=" & lTaskID, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            lPlanningID = DataMethods.glGetDBValue(oClientInfo, "ResourcePlanningID", "tsTasks", "taskID=" & lTaskID, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             ' A task without a planning returns False and nothing is changed.
             If lPlanningID = -1 Then
                 Exit Function
@@ -376,7 +376,7 @@ Public Class Calendar
 
             If Not oPlanning.bUpdateTaskPlanningAllocation(oClientInfo, lTaskID) Then Exit Function
             'hier nur update
-            dtReminderDate = DataMethods.gdtGetDBValue(oClientInfo, "ReminderDate", "tsTasks", "TaskID=" & lTaskID, Date.MinValue, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            dtReminderDate = DataMethods.gdtGetDBValue(oClientInfo, "ReminderDate", "tsTasks", "TaskID=" & lTaskID, Date.MinValue, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             ' The reminder goes only to planning allocation rows of the current user's resource,
             ' not to other resources of the plan.
             lResourceID = ToolFunctions.glCreateUserResource(oClientInfo, oClientInfo.oClientProperties.sCurrentUser, 99, "", 0, 0)
@@ -384,8 +384,8 @@ Public Class Calendar
             DataMethods2.glDBUpdate(oClientInfo, "tdResourcePlanningAllocation", "AllocationReminderDate=" & Sys.Data.DataTools.gsDateTime2Sql(dtReminderDate), _
                                "ResourceID=" & lResourceID & " AND PlanningID=" & lPlanningID)
 
-            dtNewFrom = DataMethods.gdtGetDBValue(oClientInfo, "TaskDate", "tsTasks", "TaskID=" & lTaskID, Date.MinValue, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
-            dtNewTo = DataMethods.gdtGetDBValue(oClientInfo, "TaskDueDate", "tsTasks", "TaskID=" & lTaskID, Date.MinValue, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            dtNewFrom = DataMethods.gdtGetDBValue(oClientInfo, "TaskDate", "tsTasks", "TaskID=" & lTaskID, Date.MinValue, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+            dtNewTo = DataMethods.gdtGetDBValue(oClientInfo, "TaskDueDate", "tsTasks", "TaskID=" & lTaskID, Date.MinValue, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             rs = oPlanning.grsGetPlanningAllocations(0, -1, True)
             Do While Not rs.EOF
@@ -433,7 +433,7 @@ Public Class Calendar
             MainClause = " AllocationID=" & lAllocationID & _
                          " AND CalendarID=" & lCalendarID
 
-            Return Sys.Data.DataMethods.glGetDBValue(oClientInfo, "AllocationPlanID", "tdResourceAllocation", MainClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            Return Sys.Data.DataMethods.glGetDBValue(oClientInfo, "AllocationPlanID", "tdResourceAllocation", MainClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 
         End Get
@@ -451,7 +451,7 @@ Public Class Calendar
             MainClause = " AllocationID=" & lAllocationID & _
                          " AND CalendarID=" & lCalendarID
 
-            Return Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PlanningAllocationID", "tdResourceAllocation", MainClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            Return Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PlanningAllocationID", "tdResourceAllocation", MainClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         End Get
 
@@ -465,7 +465,7 @@ Public Class Calendar
         Get
             Dim sMainClause As String
             sMainClause = "PlanningID=" & Me.PlanningID(moClientInfo)
-            Return DataMethods.glGetDBValue(moClientInfo, "EntityMasterID", "tdResourcePlannings", sMainClause, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            Return DataMethods.glGetDBValue(moClientInfo, "EntityMasterID", "tdResourcePlannings", sMainClause, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         End Get
 
@@ -487,9 +487,9 @@ Public Class Calendar
             MainClause = " AllocationID=" & lAllocationID & _
                          " AND CalendarID=" & lCalendarID
 
-            lAllocationPlanID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "AllocationPlanID", "tdResourceAllocation", MainClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            lAllocationPlanID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "AllocationPlanID", "tdResourceAllocation", MainClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
-            lRet = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PlanningTypeID", "tdResourcePlannings", "PlanningID=" & lAllocationPlanID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            lRet = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PlanningTypeID", "tdResourcePlannings", "PlanningID=" & lAllocationPlanID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             Return lRet
 
@@ -507,7 +507,7 @@ Public Class Calendar
             MainClause = "AllocationID=" & lAllocationID & _
                          " AND CalendarID=" & lCalendarID
 
-            Return Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PlanningAllocationID", "tdResourceAllocation", MainClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+            Return Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PlanningAllocationID", "tdResourceAllocation", MainClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 
         End Get
@@ -570,7 +570,7 @@ Public Class Calendar
 
             Return Sys.Data.DataMethods.glGetDBValue(moClientInfo, "ResourceID", _
                                                                   "tdResourceAllocation", _
-                                                                  msMainClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+                                                                  msMainClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         End Get
 
@@ -587,7 +587,7 @@ Public Class Calendar
             Return Sys.Data.DataMethods.gvntGetDBValue(moClientInfo, _
                                          "AllocFrom", _
                                          "tdResourceAllocation", _
-                                         msMainClause, Nothing, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+                                         msMainClause, Nothing, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         End Get
 
@@ -600,7 +600,7 @@ Public Class Calendar
             Return Sys.Data.DataMethods.gvntGetDBValue(moClientInfo, _
                                          "AllocTo", _
                                          "tdResourceAllocation", _
-                                         msMainClause, Nothing, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+                                         msMainClause, Nothing, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         End Get
 
@@ -628,7 +628,7 @@ Public Class Calendar
             Select Case Sys.Data.DataMethods.glGetDBValue(moClientInfo, _
                                              "AllocPriority", _
                                              "tdResourceAllocation", _
-                                             msMainClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+                                             msMainClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                 Case 2
                     Priority = ToolFunctions.wfEnumAllocationPriority.High

@@ -439,7 +439,7 @@ Partial Public Class Planning
 				If sUserInitials <> "" Then
 					' User descriptions are read from the wfSUT data source, not from the
 					' client's default one.
-					sUserDesc = gsGetDBValue(moClientInfo, "UserDesc", "tsUsers", "UserInitials=" & gsStr2Sql(sUserInitials), "", PublicEnums.wfEnumDataSources.wfSUT)
+					sUserDesc = gsGetDBValue(moClientInfo, "UserDesc", "tsUsers", "UserInitials=" & gsStr2Sql(sUserInitials), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 					sResult = sResult & IIf(sResult = "", "", ";") & sUserInitials & "," & sUserDesc
 				End If
 

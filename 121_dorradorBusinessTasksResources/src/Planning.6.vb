@@ -243,17 +243,17 @@ Partial Public Class Planning
 					If iGroupByProject Then
 						o.bAppend("<td valign='top'><nobr>")
 						o.bAppend(gsGetDBValue(oClientinfo,
-												"PlanningDesc", "tdResourcePlannings", "PlanningID=" & lTmpPlanningID, "", wfEnumDataSources.fromDatabaseLocal))
+												"PlanningDesc", "tdResourcePlannings", "PlanningID=" & lTmpPlanningID, "", wfEnumDataSources.wfDataSourceData))
 						o.bAppend("</nobr></td></tr>")
 
 						o.bAppend("<tr><td><nobr>")
 						o.bAppend(gsGetDBValue(oClientinfo,
-												"ResourceDesc", "tdResources", "ResourceID=" & lTmpResourceID, "", wfEnumDataSources.fromDatabaseLocal))
+												"ResourceDesc", "tdResources", "ResourceID=" & lTmpResourceID, "", wfEnumDataSources.wfDataSourceData))
 					Else
 						'doppelte Anzeige bei zwei Plänen mit derselben Ressource eliminiert
 						o.bAppend("<td><nobr>")
 						o.bAppend(gsGetDBValue(oClientinfo,
-												"ResourceDesc", "tdResources", "ResourceID=" & lTmpResourceID, "", wfEnumDataSources.fromDatabaseLocal))
+												"ResourceDesc", "tdResources", "ResourceID=" & lTmpResourceID, "", wfEnumDataSources.wfDataSourceData))
 					End If
 					o.bAppend("</nobr></TD>")
 
@@ -484,17 +484,17 @@ Partial Public Class Planning
 					If iGroupByProject Then
 						o.bAppend("<td valign=top><nobr>")
 						o.bAppend(gsGetDBValue(oClientinfo,
-												"PlanningDesc", "tdResourcePlannings", "PlanningID=" & orsPlannings.Fields("PlanningID").sValue, "", wfEnumDataSources.fromDatabaseLocal))
+												"PlanningDesc", "tdResourcePlannings", "PlanningID=" & orsPlannings.Fields("PlanningID").sValue, "", wfEnumDataSources.wfDataSourceData))
 						o.bAppend("</nobr></td></tr>")
 
 						o.bAppend("<tr><td><nobr>")
 						o.bAppend(gsGetDBValue(oClientinfo,
-											"ResourceDesc", "tdResources", "ResourceID=" & orsPlannings.Item("ResourceID").sValue, "", wfEnumDataSources.fromDatabaseLocal))
+											"ResourceDesc", "tdResources", "ResourceID=" & orsPlannings.Item("ResourceID").sValue, "", wfEnumDataSources.wfDataSourceData))
 					Else
 						'doppelte Anzeige bei zwei Plänen mit derselben Ressource eliminiert
 						o.bAppend("<td><nobr>")
 						o.bAppend(gsGetDBValue(oClientinfo,
-											"ResourceDesc", "tdResources", "ResourceID=" & orsPlannings.Item("ResourceID").sValue, "", wfEnumDataSources.fromDatabaseLocal))
+											"ResourceDesc", "tdResources", "ResourceID=" & orsPlannings.Item("ResourceID").sValue, "", wfEnumDataSources.wfDataSourceData))
 					End If
 					o.bAppend("</nobr></TD>")
 					o.bAppend("<TD align=right>")

@@ -35,7 +35,7 @@ Partial Public Class Planning
         Get
             ' The owner is read from the database on every access. With bLong the stored value
             ' is replaced by the user's description, and an empty owner stays empty.
-            sOwner = gsGetDBValue(moClientInfo, "Owner", "tdResourcePlannings", "PlanningID=" & mlPlanningID, , wfEnumDataSources.wfPrimaryData)
+            sOwner = gsGetDBValue(moClientInfo, "Owner", "tdResourcePlannings", "PlanningID=" & mlPlanningID, , wfEnumDataSources.wfDataSourceData)
             If bLong And sOwner <> "" Then
                 sOwner = dorrador.Sys.Main.User.gsGetUserDesc(moClientInfo, sOwner)
 
@@ -82,8 +82,8 @@ Partial Public Class Planning
         mlPlanningID = lPlanID
         ' A plan row that already exists keeps its stored description and type. The passed
         ' values are given as the value to use when no row matches.
-        msPlanningDesc = gsGetDBValue(oClientInfo, "PlanningDesc", "tdResourcePlannings", "PlanningID=" & mlPlanningID, sPlanningDesc, wfEnumDataSources.wfPrimaryData)
-        mlPlanningTypeID = glGetDBValue(oClientInfo, "PlanningTypeID", "tdResourcePlannings", "PlanningID=" & mlPlanningID, lPlanningTypeID, wfEnumDataSources.wfPrimaryData)
+        msPlanningDesc = gsGetDBValue(oClientInfo, "PlanningDesc", "tdResourcePlannings", "PlanningID=" & mlPlanningID, sPlanningDesc, wfEnumDataSources.wfDataSourceData)
+        mlPlanningTypeID = glGetDBValue(oClientInfo, "PlanningTypeID", "tdResourcePlannings", "PlanningID=" & mlPlanningID, lPlanningTypeID, wfEnumDataSources.wfDataSourceData)
         moClientInfo = oClientInfo
         ' The colors and the time model flag are read from the general properties once per
         ' session and cached. Later instances in the same session read the cache. "Loaded" is
@@ -205,7 +205,7 @@ Partial Public Class Planning
             lPlanningID = mlPlanningID
         End If
         If lPlanningAllocationID = -1 Then
-            sPrev = gsGetDBValue(oClientInfo, "CheckingLog", "tdResourcePlannings", "PlanningID=" & lPlanningID, , wfEnumDataSources.wfPrimaryData)
+            sPrev = gsGetDBValue(oClientInfo, "CheckingLog", "tdResourcePlannings", "PlanningID=" & lPlanningID, , wfEnumDataSources.wfDataSourceData)
             ' Each entry is appended on a new line after the stored log. When the log is
             ' empty, the result starts with a line break.
             sPrev &= StringFunctions.vbCrLf() & sLog
@@ -216,7 +216,7 @@ Partial Public Class Planning
             glDBExecute(oClientInfo, sSql)
         Else
             sPrev = gsGetDBValue(oClientInfo, "CheckingLog", "tdResourcePlanningAllocation", "PlanningID=" & lPlanningID & _
-            " AND PlanningAllocationID=" & lPlanningAllocationID, , wfEnumDataSources.wfPrimaryData)
+            " AND PlanningAllocationID=" & lPlanningAllocationID, , wfEnumDataSources.wfDataSourceData)
             sPrev &= StringFunctions.vbCrLf() & sLog
             sSql = " UPDATE tdResourcePlanningAllocation " & _
            " SET CheckingLog=" & DataTools.gsStr2Sql(sPrev) & _
@@ -392,10 +392,10 @@ Partial Public Class Planning
         Dim sCreatorName As String = ""
         Dim sTaskDesc As String = ""
         ' No notice is created if no task refers to this planning.
-        If gbDBExists(oClientInfo, "TaskID", "tsTasks", "ResourcePlanningID=" & lPlanningID, wfEnumDataSources.wfPrimaryData) Then
-            lTaskID = glGetDBValue(oClientInfo, "TaskID", "tsTasks", "ResourcePlanningID=" & lPlanningID, 0, wfEnumDataSources.wfPrimaryData)
-            sCreatorName = gsGetDBValue(oClientInfo, "CreatorName", "tsTasks", "TaskID=" & lTaskID, "", wfEnumDataSources.wfPrimaryData)
-            sTaskDesc = gsGetDBValue(oClientInfo, "TaskDesc", "tsTasks", "TaskID=" & lTaskID, "", wfEnumDataSources.wfPrimaryData)
+        If gbDBExists(oClientInfo, "TaskID", "tsTasks", "ResourcePlanningID=" & lPlanningID, wfEnumDataSources.wfDataSourceData) Then
+            lTaskID = glGetDBValue(oClientInfo, "TaskID", "tsTasks", "ResourcePlanningID=" & lPlanningID, 0, wfEnumDataSources.wfDataSourceData)
+            sCreatorName = gsGetDBValue(oClientInfo, "CreatorName", "tsTasks", "TaskID=" & lTaskID, "", wfEnumDataSources.wfDataSourceData)
+            sTaskDesc = gsGetDBValue(oClientInfo, "TaskDesc", "tsTasks", "TaskID=" & lTaskID, "", wfEnumDataSources.wfDataSourceData)
         End If
 
         If lTaskID > 0 Then

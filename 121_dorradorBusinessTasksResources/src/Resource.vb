@@ -553,10 +553,10 @@ Public Class Resource
             Dim sWhere As String
             sWhere = "ResourceID=" & mlResourceID
 
-            lResourceTypeID = glGetDBValue(moClientInfo, "ResourceTypeID", "tdResources", sWhere, 0, wfEnumDataSources.ReadOnly)
+            lResourceTypeID = glGetDBValue(moClientInfo, "ResourceTypeID", "tdResources", sWhere, 0, wfEnumDataSources.wfDataSourceData)
             sWhere = "ResourceTypeID=" & lResourceTypeID
 
-            sUnit = gsGetDBValue(moClientInfo, "Unit", "tdResourceTypes", sWhere, "", wfEnumDataSources.ReadOnly)
+            sUnit = gsGetDBValue(moClientInfo, "Unit", "tdResourceTypes", sWhere, "", wfEnumDataSources.wfDataSourceData)
 
         Catch ex As Exception
             moClientInfo.LogSysEvent("Error in wfResources.Resource.sUnit:" & vbCrLf & ex.Message)
@@ -721,7 +721,7 @@ Public Class Resource
                     ' and is rendered as HTML by the tree view.
                     oXML.bAppend(gsXMLEncode("<Table><tr>"))
                     oXML.bAppend(gsXMLEncode("<td>"))
-                    lMaxUsage = glGetDBValue(oClientinfo, "MaxUsage", "tdResourceMembers", "ResourceID=" & lResourceID & " AND ResourceMemberID=" & rsMembers.Fields("ResourceMemberID").sValue, 0, wfEnumDataSources.ReadOnly)
+                    lMaxUsage = glGetDBValue(oClientinfo, "MaxUsage", "tdResourceMembers", "ResourceID=" & lResourceID & " AND ResourceMemberID=" & rsMembers.Fields("ResourceMemberID").sValue, 0, wfEnumDataSources.wfDataSourceData)
 
                     If bFirst Then
                         lUsage = glCInt(rsMembers.Fields("MaxUsage").lValue)
@@ -746,13 +746,13 @@ Public Class Resource
                     oXML.bAppend(gsXMLEncode("</td>"))
                     oXML.bAppend(gsXMLEncode("<td>"))
                     oXML.bAppend(gsXMLEncode("<DIV " & IIf(bFirst, "", "style='font-style:italic;Color:gray'") & " style='font-size:9px' >"))
-                    oXML.bAppend(gsXMLEncode(gsGetDBValue(oClientinfo, "ResourceDesc", "tdResources", "ResourceID=" & rsMembers.Fields("ResourceMemberID").sValue, "", wfEnumDataSources.ReadOnly)))
+                    oXML.bAppend(gsXMLEncode(gsGetDBValue(oClientinfo, "ResourceDesc", "tdResources", "ResourceID=" & rsMembers.Fields("ResourceMemberID").sValue, "", wfEnumDataSources.wfDataSourceData)))
 
                     oXML.bAppend(gsXMLEncode("</DIV>"))
                     oXML.bAppend(gsXMLEncode("</td>"))
                     oXML.bAppend(gsXMLEncode("</tr></table>"))
                 Else
-                    oXML.bAppend(gsXMLEncode(gsGetDBValue(oClientinfo, "ResourceDesc", "tdResources", "ResourceID=" & rsMembers.Fields("ResourceMemberID").sValue, "", wfEnumDataSources.ReadOnly)))
+                    oXML.bAppend(gsXMLEncode(gsGetDBValue(oClientinfo, "ResourceDesc", "tdResources", "ResourceID=" & rsMembers.Fields("ResourceMemberID").sValue, "", wfEnumDataSources.wfDataSourceData)))
 
                 End If
 
@@ -985,7 +985,7 @@ Public Class Resource
 
                 sXML = "<TreeViewNode>" & vbCrLf
                 sXML &= "<ID>" & mlResourceID & "</ID>" & vbCrLf
-                sXML &= "<Text>" & gsXMLEncode(gsGetDBValue(moClientInfo, "ResourceDesc", "tdResources", "ResourceID=" & mlResourceID, "", wfEnumDataSources.ReadOnly)) & ","
+                sXML &= "<Text>" & gsXMLEncode(gsGetDBValue(moClientInfo, "ResourceDesc", "tdResources", "ResourceID=" & mlResourceID, "", wfEnumDataSources.wfDataSourceData)) & ","
 
                 ' These table tags are appended unencoded, so they become child elements of
                 ' Text. Only the input fields below are XML-encoded.
@@ -1007,7 +1007,7 @@ Public Class Resource
 
                 sXML = "<TreeViewNode>" & vbCrLf
                 sXML &= "<ID>" & mlResourceID & "</ID>" & vbCrLf
-                sXML &= "<Text>" & gsXMLEncode(gsGetDBValue(moClientInfo, "ResourceDesc", "tdResources", "ResourceID=" & mlResourceID, "", wfEnumDataSources.ReadOnly)) & "</Text>" & vbCrLf
+                sXML &= "<Text>" & gsXMLEncode(gsGetDBValue(moClientInfo, "ResourceDesc", "tdResources", "ResourceID=" & mlResourceID, "", wfEnumDataSources.wfDataSourceData)) & "</Text>" & vbCrLf
             End If
 
 
@@ -1030,7 +1030,7 @@ Public Class Resource
         Get
             Dim sWhere As String
             sWhere = "ResourceID=" & mlResourceID
-            lResourceTypeID = glGetDBValue(moClientInfo, "ResourceTypeID", "tdResources", sWhere, 0, wfEnumDataSources.ReadOnly)
+            lResourceTypeID = glGetDBValue(moClientInfo, "ResourceTypeID", "tdResources", sWhere, 0, wfEnumDataSources.wfDataSourceData)
         End Get
     End Property
 
@@ -1039,7 +1039,7 @@ Public Class Resource
         Get
             Dim sWhere As String
             sWhere = "ResourceID=" & mlResourceID
-            Return gsGetDBValue(moClientInfo, "UserInitials", "tdResources", sWhere, "", wfEnumDataSources.ReadOnly)
+            Return gsGetDBValue(moClientInfo, "UserInitials", "tdResources", sWhere, "", wfEnumDataSources.wfDataSourceData)
         End Get
     End Property
 
@@ -1081,11 +1081,11 @@ Public Class Resource
             ' whole months. For example, allocations from 12 March to 3 May give 1 March to 31
             ' May.
             If dtEndDate = Nothing Then
-                dtEndDate = gdtGetDBValue(oClientinfo, "MAX(ToTime)", "tdResourcePlanningAllocation", sWhere, dtEndDate, wfEnumDataSources.ReadOnly)
+                dtEndDate = gdtGetDBValue(oClientinfo, "MAX(ToTime)", "tdResourcePlanningAllocation", sWhere, dtEndDate, wfEnumDataSources.wfDataSourceData)
                 dtEndDate = gdtEndOfMonth(dtEndDate)
             End If
             If dtStartDate = Nothing Then
-                dtStartDate = gdtGetDBValue(oClientinfo, "MIN(FromTime)", "tdResourcePlanningAllocation", sWhere, dtStartDate, wfEnumDataSources.ReadOnly)
+                dtStartDate = gdtGetDBValue(oClientinfo, "MIN(FromTime)", "tdResourcePlanningAllocation", sWhere, dtStartDate, wfEnumDataSources.wfDataSourceData)
                 dtStartDate = gdtStartOfMonth(dtStartDate)
             End If
 
@@ -1227,9 +1227,9 @@ Public Class Resource
             oStr.bAppend("<TD style='border-left: 1px black solid;border-bottom: 1px black solid' bgcolor=silver id='tdName_" & mlResourceID & "' name='tdTime_" & mlResourceID & " '>")
 
             If Not bShort Then
-                oStr.bAppend("<nobr>" & gsTranslate(oClientinfo, "Noch freie Bereiche im Kalender") & "</nobr>" & gsTranslate(oClientinfo, "am jeweiligen Tag für:") & "<br><b>" & System.Net.WebUtility.HtmlEncode(gsGetDBValue(oClientinfo, "ResourceDesc", "tdResources", "ResourceID=" & mlResourceID, "", wfEnumDataSources.ReadOnly)) & "</b>")
+                oStr.bAppend("<nobr>" & gsTranslate(oClientinfo, "Noch freie Bereiche im Kalender") & "</nobr>" & gsTranslate(oClientinfo, "am jeweiligen Tag für:") & "<br><b>" & System.Net.WebUtility.HtmlEncode(gsGetDBValue(oClientinfo, "ResourceDesc", "tdResources", "ResourceID=" & mlResourceID, "", wfEnumDataSources.wfDataSourceData)) & "</b>")
             Else
-                oStr.bAppend("<nobr>" & gsTranslate(oClientinfo, "Zeitsummen") & ":<b><font color=yellow>'" & gsTranslate(oClientinfo, "gelb") & "'=</font>" & gsTranslate(oClientinfo, "verfügbar aus Zeitmodell") & ",</nobr><br><font color=green>'" & gsTranslate(oClientinfo, "grün") & "'=</font>" & gsTranslate(oClientinfo, "Belegungen") & ",<br><font color=red>'" & gsTranslate(oClientinfo, "rot") & "'=</font>" & gsTranslate(oClientinfo, "Überbelegung") & "<br></b>&nbsp;" & gsTranslate(oClientinfo, "am jeweiligen Tag für:") & "<br><b>" & System.Net.WebUtility.HtmlEncode(gsGetDBValue(oClientinfo, "ResourceDesc", "tdResources", "ResourceID=" & mlResourceID, "", wfEnumDataSources.ReadOnly)) & "</b>")
+                oStr.bAppend("<nobr>" & gsTranslate(oClientinfo, "Zeitsummen") & ":<b><font color=yellow>'" & gsTranslate(oClientinfo, "gelb") & "'=</font>" & gsTranslate(oClientinfo, "verfügbar aus Zeitmodell") & ",</nobr><br><font color=green>'" & gsTranslate(oClientinfo, "grün") & "'=</font>" & gsTranslate(oClientinfo, "Belegungen") & ",<br><font color=red>'" & gsTranslate(oClientinfo, "rot") & "'=</font>" & gsTranslate(oClientinfo, "Überbelegung") & "<br></b>&nbsp;" & gsTranslate(oClientinfo, "am jeweiligen Tag für:") & "<br><b>" & System.Net.WebUtility.HtmlEncode(gsGetDBValue(oClientinfo, "ResourceDesc", "tdResources", "ResourceID=" & mlResourceID, "", wfEnumDataSources.wfDataSourceData)) & "</b>")
             End If
 
             oStr.bAppend("</TD>")
@@ -1316,7 +1316,7 @@ Public Class Resource
             oStr.bAppend("<TR>" & vbCrLf)
 
             oStr.bAppend("<TD bgcolor=" & sTimeModelAllocatedColor & " COLSPAN=1>" & vbCrLf)
-            oStr.bAppend(gsTranslate(oClientinfo, "Pläne mit Ressource $1$ :").Replace("$1$", "<br><b>" & System.Net.WebUtility.HtmlEncode(gsGetDBValue(oClientinfo, "ResourceDesc", "tdResources", "ResourceID=" & mlResourceID, "", wfEnumDataSources.ReadOnly)) & "</b>"))
+            oStr.bAppend(gsTranslate(oClientinfo, "Pläne mit Ressource $1$ :").Replace("$1$", "<br><b>" & System.Net.WebUtility.HtmlEncode(gsGetDBValue(oClientinfo, "ResourceDesc", "tdResources", "ResourceID=" & mlResourceID, "", wfEnumDataSources.wfDataSourceData)) & "</b>"))
             oStr.bAppend("</TD>" & vbCrLf)
             oStr.bAppend("</TR>" & vbCrLf)
 
@@ -1332,7 +1332,7 @@ Public Class Resource
                     oStr.bAppend("<TD  id='tdResourceName_" & rsa("PlanningID").lValue & "' name='tdResourceName_" & rsa("PlanningID").lValue & "'" & IIf(oPlanIn.lGetState(-1, -1) = Planning.wfEnumPlanningState.Allocated, " onDblclick='try {mDeAllocPlan(" & rsa("PlanningID").lValue & ")}catch(e){}'", " onDblclick='try {mAllocPlan(" & rsa("PlanningID").lValue & ")}catch(e){}'") & IIf(oPlanIn.lGetState(-1, -1) = Planning.wfEnumPlanningState.Allocated, " style='background-Color:" & sWorkColorAllocated & ";'", "") & " style='border-left: 2px black solid;border-bottom: 2px black solid'> <Table width=100%><tr> <td id='tdName_" & mlResourceID & " ' name='tdTime_" & mlResourceID & "' >")
 
                     oStr.bAppend("<nobr>")
-                    oStr.bAppend(System.Net.WebUtility.HtmlEncode(gsGetDBValue(oClientinfo, "PlanningDesc", "tdResourcePlannings", "PlanningID=" & rsa("PlanningID").sValue, "", wfEnumDataSources.ReadOnly)))
+                    oStr.bAppend(System.Net.WebUtility.HtmlEncode(gsGetDBValue(oClientinfo, "PlanningDesc", "tdResourcePlannings", "PlanningID=" & rsa("PlanningID").sValue, "", wfEnumDataSources.wfDataSourceData)))
                     oStr.bAppend("</nobr>")
                     oStr.bAppend("<br>")
                     oStr.bAppend(gsTranslate(oClientinfo, "Status: $1$").Replace("$1$", "<b>" & oPlanIn.sStateDesc & "</b>"))
@@ -1815,10 +1815,10 @@ Public Class Resource
             sWhere = "ResourceID=" & mlResourceID
 
             If dtEndDate = Nothing Then
-                dtEndDate = gdtGetDBValue(oClientinfo, "MAX(ToTime)", "tdResourcePlanningAllocation", sWhere, Date.MinValue, wfEnumDataSources.ReadOnly)
+                dtEndDate = gdtGetDBValue(oClientinfo, "MAX(ToTime)", "tdResourcePlanningAllocation", sWhere, Date.MinValue, wfEnumDataSources.wfDataSourceData)
             End If
             If dtStartDate = Nothing Then
-                dtStartDate = gdtGetDBValue(oClientinfo, "MIN(FromTime)", "tdResourcePlanningAllocation", sWhere, Date.MinValue, wfEnumDataSources.ReadOnly)
+                dtStartDate = gdtGetDBValue(oClientinfo, "MIN(FromTime)", "tdResourcePlanningAllocation", sWhere, Date.MinValue, wfEnumDataSources.wfDataSourceData)
             End If
 
             dtDate = dtStartDate
@@ -1895,7 +1895,7 @@ Public Class Resource
 
                 oStr.bAppend("<TR>")
                 oStr.bAppend("<TD id='tdName_" & mlResourceID & "' name='tdTime_" & mlResourceID & "'><nobr>")
-                oStr.bAppend(System.Net.WebUtility.HtmlEncode(gsGetDBValue(oClientinfo, "PlanningDesc", "tdResourcePlannings", "PlanningID=" & rsAlloc("PlanningID").sValue, "", wfEnumDataSources.ReadOnly)))
+                oStr.bAppend(System.Net.WebUtility.HtmlEncode(gsGetDBValue(oClientinfo, "PlanningDesc", "tdResourcePlannings", "PlanningID=" & rsAlloc("PlanningID").sValue, "", wfEnumDataSources.wfDataSourceData)))
                 oStr.bAppend("</nobr></TD>")
 
                 Do While dtDate.Date <= dtEndDate.Date
@@ -1911,7 +1911,7 @@ Public Class Resource
                     ' and ToTime no earlier than the previous day.
                     sWhere = " PlanningID=" & rsAlloc("PlanningID").sValue & "  AND ResourceID=" & mlResourceID & "  AND FromTime <=" & gsDateTime2Sql(dtDate) & "  AND ToTime >=" & gsDateTime2Sql(DateAdd("d", -1, dtDate))
 
-                    If gbDBExists(oClientinfo, "ResourceID", "tdResourcePlanningAllocation", sWhere, wfEnumDataSources.ReadOnly) Then
+                    If gbDBExists(oClientinfo, "ResourceID", "tdResourcePlanningAllocation", sWhere, wfEnumDataSources.wfDataSourceData) Then
                         ' Days with remaining availability at the allocation's MaxUsage are
                         ' drawn in the reserved color with a usage bar. Days without it get
                         ' the free color and no bar.
@@ -1956,7 +1956,7 @@ Public Class Resource
         Get
             Dim sWhere As String
             sWhere = "ResourceTypeID=" & lResourceTypeID
-            sTimeUnit = gsGetDBValue(moClientInfo, "Unit", "tdResourceTypes", sWhere, "", wfEnumDataSources.ReadOnly)
+            sTimeUnit = gsGetDBValue(moClientInfo, "Unit", "tdResourceTypes", sWhere, "", wfEnumDataSources.wfDataSourceData)
             If Not sTimeUnit = "" Then
                 Exit Property
             End If
@@ -2027,7 +2027,7 @@ Public Class Resource
 
 
                 If lEmployeeTimeModelID = Nothing Then
-                    lEmployeeTimeModelID = glGetDBValue(oClientInfo, "EmployeeTimeModelID", "tdEmployees", "EmployeeID=" & lEmployeeID, 0, wfEnumDataSources.ReadOnly)
+                    lEmployeeTimeModelID = glGetDBValue(oClientInfo, "EmployeeTimeModelID", "tdEmployees", "EmployeeID=" & lEmployeeID, 0, wfEnumDataSources.wfDataSourceData)
                 End If
 
 

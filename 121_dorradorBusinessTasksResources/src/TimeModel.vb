@@ -229,7 +229,7 @@ Public Class TimeModel
 
         Dim oQP As New QueryParams("TimeModelEntryID", lTimeModelEntryID)
         Dim oRs As Recordset = grsGetDBRecordsetPQ(oClientInfo, "TimeModelID,IsDay,Available,FromTime,ToTime", "tdTimeModelEntries",
-                                                   "IsDay>0 AND TimeModelEntryID=@TimeModelEntryID", oQP, "", "", PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+                                                   "IsDay>0 AND TimeModelEntryID=@TimeModelEntryID", oQP, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
         ' Only weekday entries (IsDay>0) are checked. For a missing or date entry the function
         ' returns False.
         If Not oRs.EOF Then
@@ -264,7 +264,7 @@ Public Class TimeModel
                 strSelectWhereIf.Append((" OR (ToTime > @FromTime AND ToTime < @ToTime)"))
                 strSelectWhereIf.Append((" OR (FromTime <= @FromTime AND ToTime >= @ToTime))"))
 
-                Return gbDBExistsPQ(oClientInfo, "1", "tdTimeModelEntries", strSelectWhereIf.ToString, oQP, PublicEnums.wfEnumDataSources.wfDataSourceDefault)
+                Return gbDBExistsPQ(oClientInfo, "1", "tdTimeModelEntries", strSelectWhereIf.ToString, oQP, PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             End If
         End If

@@ -51,7 +51,7 @@ Partial Public Module ToolFunctions
                             sCategory = Replace(sCategory, "'", "", True)
                             ' The count check keeps repeated imports from inserting the same
                             ' category twice for a user.
-                            If glGetDBCount(oClientInfo, "tsTaskUserCategories", "UserInitials=" & gs2Sql(sUserInitials) & " AND Category=" & gs2Sql(sCategory), "*", wfEnumDataSources.wfSQLServer) = 0 Then
+                            If glGetDBCount(oClientInfo, "tsTaskUserCategories", "UserInitials=" & gs2Sql(sUserInitials) & " AND Category=" & gs2Sql(sCategory), "*", wfEnumDataSources.wfDataSourceData) = 0 Then
                                 sSql = "INSERT INTO tsTaskUserCategories (Category, UserInitials) VALUES (" & gs2Sql(sCategory) & "," & gs2Sql(sUserInitials) & ")"
                                 glDBExecute(oClientInfo, sSql)
                             End If
@@ -69,7 +69,7 @@ Partial Public Module ToolFunctions
                 For Each sCategory In sCategories
                     sCategory = Trim(sCategory)
                     sCategory = Replace(sCategory, "'", "", True)
-                    If glGetDBCount(oClientInfo, "tsTaskUserCategories", "UserInitials=" & gs2Sql(sUserInitials) & " AND Category=" & gs2Sql(sCategory), "*", wfEnumDataSources.wfSQLServer) = 0 Then
+                    If glGetDBCount(oClientInfo, "tsTaskUserCategories", "UserInitials=" & gs2Sql(sUserInitials) & " AND Category=" & gs2Sql(sCategory), "*", wfEnumDataSources.wfDataSourceData) = 0 Then
                         sSql = "INSERT INTO tsTaskUserCategories (Category, UserInitials) VALUES (" & gs2Sql(sCategory) & "," & gs2Sql(sUserInitials) & ")"
                         glDBExecute(oClientInfo, sSql)
                     End If
@@ -133,7 +133,7 @@ Partial Public Module ToolFunctions
                     For Each oNode1 As XmlNode In oNode0.childNodes()
                         sWhere = "OutlookEntryID=" & gs2Sql(oNode1.selectSingleNode("EntryID").text)
                         ' -1 is the not-found marker, so it can never be a real TaskID here.
-                        lTaskID = glGetDBValue(oClientInfo, "TaskID", "tsTasks", sWhere, -1, wfEnumDataSources.wfSQLServer)
+                        lTaskID = glGetDBValue(oClientInfo, "TaskID", "tsTasks", sWhere, -1, wfEnumDataSources.wfDataSourceData)
                         If lTaskID <> -1 Then
                             'Task exists
                             sExistingIDs = sExistingIDs & "," & lTaskID
@@ -332,7 +332,7 @@ Partial Public Module ToolFunctions
                 If Not String.IsNullOrEmpty(sExistingIDs) Then sWhere = gsClauseAnd(sWhere, "TaskID NOT IN(" & sExistingIDs & ")")
                 ' Only entries linked to resource planning are removed.
                 sWhere = gsClauseAnd(sWhere, "ResourcePlanningID IS NOT NULL")
-                oRs = grsGetDBRecordset(oClientInfo, "TaskID", "tsTasks", sWhere, "", "", wfEnumDataSources.wfSQLServer)
+                oRs = grsGetDBRecordset(oClientInfo, "TaskID", "tsTasks", sWhere, "", "", wfEnumDataSources.wfDataSourceData)
                 oRes = New Appointment
                 While Not oRs.EOF
                     ' One Appointment object is reused, so each row is loaded before gbDel.

@@ -113,7 +113,7 @@ Partial Public Class ToolFunctions
                     sCondition = "OutlookEntryID=" & oEntryNode.selectSingleNode("EntryID").text.gs2Sql
 
                     'Check if the Contact exists
-                    lContactID = glGetDBValue(oClientInfo, "ContactID", "tdContacts", sCondition, -1, wfEnumDataSources.wfDataSourceDefault)
+                    lContactID = glGetDBValue(oClientInfo, "ContactID", "tdContacts", sCondition, -1, wfEnumDataSources.wfDataSourceData)
 
                     ' -1 is the default passed to glGetDBValue, and it means no contact has this
                     ' EntryID yet.
@@ -163,7 +163,7 @@ Partial Public Class ToolFunctions
                             ", FaxNr=" & gsStr2Sql(Left(oEntryNode.selectSingleNode("BusinessFaxNumber").text, 30)) & _
                             ", ChangeDate=" & gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate) & _
                             ", ChangeUser=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & _
-                            "  WHERE AddressID=" & glGetDBValue(oClientInfo, "AddressID", "tdContacts", "ContactID=" & lContactID, -1, wfEnumDataSources.wfDataSourceDefault)
+                            "  WHERE AddressID=" & glGetDBValue(oClientInfo, "AddressID", "tdContacts", "ContactID=" & lContactID, -1, wfEnumDataSources.wfDataSourceData)
 
                         Else
                             'Update private information
@@ -182,7 +182,7 @@ Partial Public Class ToolFunctions
                             ", PhoneNrPrivate=" & gsStr2Sql(Left(oEntryNode.selectSingleNode("HomeTelephoneNumber").text, 30)) & _
                             ", ChangeDate=" & gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate) & _
                             ", ChangeUser=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & _
-                            "  WHERE AddressID=" & glGetDBValue(oClientInfo, "AddressID", "tdContacts", "ContactID=" & lContactID, -1, wfEnumDataSources.wfDataSourceDefault)
+                            "  WHERE AddressID=" & glGetDBValue(oClientInfo, "AddressID", "tdContacts", "ContactID=" & lContactID, -1, wfEnumDataSources.wfDataSourceData)
 
                         End If
                         ' Every statement in this method passes through the same Replace on
@@ -394,10 +394,10 @@ Partial Public Class ToolFunctions
                         End If
 
                         'Create the Coding of the contact
-                        sAddressNumber = gsGetDBValue(oClientInfo, "AddressNumber", "tdAddresses", "AddressID=" & lAddressID, "", wfEnumDataSources.wfDataSourceDefault)
+                        sAddressNumber = gsGetDBValue(oClientInfo, "AddressNumber", "tdAddresses", "AddressID=" & lAddressID, "", wfEnumDataSources.wfDataSourceData)
                         ' Counts the contacts already attached to the address, before the new one
                         ' is inserted.
-                        lCreateAddContacts = glGetDBCount(oClientInfo, "tdContacts", "AddressID=" & lAddressID, "*", wfEnumDataSources.wfDataSourceDefault)
+                        lCreateAddContacts = glGetDBCount(oClientInfo, "tdContacts", "AddressID=" & lAddressID, "*", wfEnumDataSources.wfDataSourceData)
 
                         ' Example: address number "A1000" with 2 existing contacts gives
                         ' "A1000.3", and a fresh address gives "A1000.1". If the address lookup

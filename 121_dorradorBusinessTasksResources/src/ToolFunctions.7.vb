@@ -32,12 +32,12 @@ Partial Public Class ToolFunctions
             sUtilization = CStr(DataTypeFunctions.glCInt(sUtilization))
 
             sSelect = " ResourceID=" & lResourceID
-            Dim lResourceTypeID As Integer = DataMethods.glGetDBValue(oClientInfo, "ResourceTypeID", "tdResources", sSelect, , wfEnumDataSources.enARS)
+            Dim lResourceTypeID As Integer = DataMethods.glGetDBValue(oClientInfo, "ResourceTypeID", "tdResources", sSelect, , wfEnumDataSources.wfDataSourceData)
             sSelect = " ResourceTypeID=" & lResourceTypeID
             Dim sUnitName As String
             ' A non-empty sTimeUnit overrides the unit stored on the resource type.
             If sTimeUnit = "" Then
-                sUnitName = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdResourceTypes", sSelect, , wfEnumDataSources.enARS)
+                sUnitName = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdResourceTypes", sSelect, , wfEnumDataSources.wfDataSourceData)
             Else
                 sUnitName = sTimeUnit
             End If
@@ -195,10 +195,10 @@ Partial Public Class ToolFunctions
 
             Dim sSelect As String
             sSelect = " ResourceID=" & lResourceID
-            Dim lResourceTypeID As Integer = DataMethods.glGetDBValue(oClientInfo, "ResourceTypeID", "tdResources", sSelect, , wfEnumDataSources.enARS)
+            Dim lResourceTypeID As Integer = DataMethods.glGetDBValue(oClientInfo, "ResourceTypeID", "tdResources", sSelect, , wfEnumDataSources.wfDataSourceData)
             sSelect = " ResourceTypeID=" & lResourceTypeID
             Dim sUnitName As String
-            sUnitName = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdResourceTypes", sSelect, , wfEnumDataSources.enARS)
+            sUnitName = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdResourceTypes", sSelect, , wfEnumDataSources.wfDataSourceData)
 
             Dim rsTmp As Recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tdTimeUnits WHERE UnitName=" & gs2Sql(sUnitName))
             ' A missing unit row yields Nothing rather than an empty result.
@@ -328,10 +328,10 @@ Partial Public Class ToolFunctions
 
             Dim sSelect As String
             sSelect = " ResourceID=" & lResourceID
-            Dim lResourceTypeID As Integer = DataMethods.glGetDBValue(oClientInfo, "ResourceTypeID", "tdResources", sSelect, , wfEnumDataSources.enARS)
+            Dim lResourceTypeID As Integer = DataMethods.glGetDBValue(oClientInfo, "ResourceTypeID", "tdResources", sSelect, , wfEnumDataSources.wfDataSourceData)
             sSelect = " ResourceTypeID=" & lResourceTypeID
             Dim sUnitName As String
-            sUnitName = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdResourceTypes", sSelect, , wfEnumDataSources.enARS)
+            sUnitName = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdResourceTypes", sSelect, , wfEnumDataSources.wfDataSourceData)
 
             Dim rsCalAlloc As Recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tdTimeModelEntries WHERE 0=1")
 
@@ -468,7 +468,7 @@ Partial Public Class ToolFunctions
         ' A group uses the default time model of its resource type.
         Dim lTimeModelID As Integer = DataMethods.glGetDBValue(oClientInfo, "DefaultTimeModelID", _
                                                     "tdResourceGroups rg INNER JOIN tdResourceTypes rt ON rg.ResourceTypeID=rt.ResourceTypeID", _
-                                                    "rg.ResourceGroupID=" & lResourceGroupID, , wfEnumDataSources.enARS)
+                                                    "rg.ResourceGroupID=" & lResourceGroupID, , wfEnumDataSources.wfDataSourceData)
         Return lTimeModelID
     End Function
 
@@ -480,17 +480,17 @@ Partial Public Class ToolFunctions
             ' Initialisieren
             Dim sSelect As String
             sSelect = " ResourceID=" & lResourceID
-            Dim lResourceTypeID As Integer = DataMethods.glGetDBValue(oClientInfo, "ResourceTypeID", "tdResources", sSelect, , wfEnumDataSources.enARS)
+            Dim lResourceTypeID As Integer = DataMethods.glGetDBValue(oClientInfo, "ResourceTypeID", "tdResources", sSelect, , wfEnumDataSources.wfDataSourceData)
 
             sSelect = " ResourceID=" & lResourceID
             ' A TimeModelID of -1 or 0 on the resource means none is set, and the type default
             ' is used instead.
-            Dim lTimeModelIDCustom As Integer = DataMethods.glGetDBValue(oClientInfo, "TimeModelID", "tdResources", sSelect, -1, wfEnumDataSources.enARS)
+            Dim lTimeModelIDCustom As Integer = DataMethods.glGetDBValue(oClientInfo, "TimeModelID", "tdResources", sSelect, -1, wfEnumDataSources.wfDataSourceData)
             If lTimeModelIDCustom <> -1 And lTimeModelIDCustom <> 0 Then
                 lTimeModelID = lTimeModelIDCustom
             Else
                 sSelect = " ResourceTypeID=" & lResourceTypeID
-                Dim lTimeModelIDResourceType As Integer = DataMethods.glGetDBValue(oClientInfo, "DefaultTimeModelID", "tdResourceTypes", sSelect, -1, wfEnumDataSources.enARS)
+                Dim lTimeModelIDResourceType As Integer = DataMethods.glGetDBValue(oClientInfo, "DefaultTimeModelID", "tdResourceTypes", sSelect, -1, wfEnumDataSources.wfDataSourceData)
                 lTimeModelID = lTimeModelIDResourceType
             End If
 

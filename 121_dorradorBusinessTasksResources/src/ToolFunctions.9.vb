@@ -626,7 +626,7 @@ Partial Public Class ToolFunctions
             oTaskSeries.oMember.Prop("TaskSeriesID") = glGetNextRecordID(oClientInfo, "tsTaskSeries")
 
             ' "1=2" returns no rows. The recordset is only used for its column structure.
-            rs = grsGetDBRecordset(oClientInfo, "*", "tsTaskSeries", "1=2", "", "", wfEnumDataSources.wfDB)
+            rs = grsGetDBRecordset(oClientInfo, "*", "tsTaskSeries", "1=2", "", "", wfEnumDataSources.wfDataSourceData)
 
             sSQLFields = ""
             sSQLWhere = ""

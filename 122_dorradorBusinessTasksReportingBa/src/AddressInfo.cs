@@ -82,7 +82,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 		int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
 
-			int lCount = DataMethods.glGetDBCount(oClientInfo, "tdAddresses a", msGetClause(oClientInfo,sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.sqlRecordset);
+			int lCount = DataMethods.glGetDBCount(oClientInfo, "tdAddresses a", msGetClause(oClientInfo,sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (lCount > 0)
 			{

@@ -406,7 +406,7 @@ public class AddressesList : IRptInterface
 
     int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
     {
-        int lCount = DataMethods.glGetDBCount(oClientInfo, "tdAddresses", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDbOneLineITR);
+        int lCount = DataMethods.glGetDBCount(oClientInfo, "tdAddresses", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         if (lCount > 0)
         {
             int lSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPgPrint);

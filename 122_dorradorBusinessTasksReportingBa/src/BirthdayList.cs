@@ -148,7 +148,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			if(!mbCheckDates(oClientInfo, sParams, ref sTxt)) return 0;
 
 			sTables  = msGetTables(oClientInfo, sParams);
-			lCount = DataMethods.glGetDBCount(oClientInfo, sTables, msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.sqlRecordset);
+			lCount = DataMethods.glGetDBCount(oClientInfo, sTables, msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lCount > 0)
 			{
 				int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.RptPageSize);

@@ -23,7 +23,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			{
 				int lProductID;
 				int.TryParse(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""), out lProductID);
-				Recordset oRS = DataMethods.grsGetDBRecordset(oClientInfo, "ProductNumber,Matchcode", "tdProducts", "ProductID=" + lProductID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfEnumUseDefaultDataSource);
+				Recordset oRS = DataMethods.grsGetDBRecordset(oClientInfo, "ProductNumber,Matchcode", "tdProducts", "ProductID=" + lProductID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (oRS.EOF == false)
 				{
 					string[] vntArray = new string[] { "Artikelnummer", "Kurzbezeichnung" };
@@ -81,7 +81,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			int lCount;
 			int lPageSize;
 			string sClause = msGetClause(oClientInfo, sParams);
-			lCount = DataMethods.glGetDBCount(oClientInfo, "tdProductTypes pt INNER JOIN tdProducts pm ON pt.ProductTypeID = pm.ProductType INNER JOIN tdProductCombinations pc ON pm.ProductID = pc.MainProductID INNER JOIN tdProducts sp ON pc.SubProductID = sp.ProductID", msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfEnumUseDefaultDataSource);
+			lCount = DataMethods.glGetDBCount(oClientInfo, "tdProductTypes pt INNER JOIN tdProducts pm ON pt.ProductTypeID = pm.ProductType INNER JOIN tdProductCombinations pc ON pm.ProductID = pc.MainProductID INNER JOIN tdProducts sp ON pc.SubProductID = sp.ProductID", msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lCount > 0)
 			{
 				lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfEnumSmallPageSize);
@@ -109,7 +109,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 					sClause = DataTools.gsClauseAnd(sClause, "pm.ProductGroup=" + sValue.gs2Sql());
 				else
 				{
-					string sGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sValue.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfEnumUseDefaultDataSource);
+					string sGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sValue.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (sGroupTree.bIsNotNullOrEmpty() == true)
 						sClause = DataTools.gsClauseAnd(sClause, "pm.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sGroupTree + "%").gs2Sql() + ")");
 					else

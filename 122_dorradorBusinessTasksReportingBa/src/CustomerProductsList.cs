@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 				//Kundenartikelliste nach Kunde gruppiert
 
 				Recordset rsRecords = DataMethods.grsGetDBRecordset(oClientInfo, "CustomerNumber,Matchcode", "tdCustomers INNER JOIN tdAddresses ON tdAddresses.AddressID = tdCustomers.AddressID", 
-					"CustomerID=" +  DataTypeFunctions.glCInt((object)XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDSOnlineDBase);
+					"CustomerID=" +  DataTypeFunctions.glCInt((object)XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				if(!rsRecords.EOF)
 				{
@@ -165,7 +165,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 				{
 					int lArtID = rsReport.get_Item("EntityProducts").lValue;
 					
-					int lDocID = DataMethods.glGetDBValue(oClientInfo, "DocumentID", "tdDocumentReferences", "ReferenceID=" + lArtID.ToString() + " AND TypeID=2 AND IsMainPicture=-1", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDSOnlineDBase);
+					int lDocID = DataMethods.glGetDBValue(oClientInfo, "DocumentID", "tdDocumentReferences", "ReferenceID=" + lArtID.ToString() + " AND TypeID=2 AND IsMainPicture=-1", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					if(lDocID != 0)
 					{
@@ -208,7 +208,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			string sClause;
 			int lCount, lPageSize;
 			sClause = msGetClause(oClientInfo, sParams);
-			lCount = DataMethods.glGetDBCount(oClientInfo, msTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDSOnlineDBase);
+			lCount = DataMethods.glGetDBCount(oClientInfo, msTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if(lCount > 0)
 			{
@@ -266,7 +266,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 					sClause = sClause.gsClauseAnd("ProductGroup=" + sValue);
 				else
 				{
-					string sGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sValue, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDSOnlineDBase);
+					string sGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sValue, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if(sGroupTree.bIsNotNullOrEmpty())
 						sClause = sClause.gsClauseAnd("ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sGroupTree + "%").gs2Sql() + ")");
 					else
@@ -284,7 +284,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 					sClause = sClause.gsClauseAnd("CustomerGroup=" + sValue);
 				else
 				{
-					string sGroupTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sValue, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDSOnlineDBase);
+					string sGroupTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sValue, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if(sGroupTree.bIsNotNullOrEmpty())
 						sClause = sClause.gsClauseAnd("CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (sGroupTree + "%").gs2Sql() + ")");
 					else

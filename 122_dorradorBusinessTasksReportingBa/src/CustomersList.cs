@@ -195,7 +195,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 else    // subgroups are included
                 {
                     sTreeClause = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" +
-                        sValue.gs2Sql(), "", Data.PublicEnums.wfEnumDataSources.wfCompanyDB);
+                        sValue.gs2Sql(), "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sTreeClause.bIsNotNullOrEmpty()) sClause = DataTools.gsClauseAnd(sClause,
                         "CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (sTreeClause + "%").gs2Sql() + ")");
                     else sClause = DataTools.gsClauseAnd(sClause, "CustomerGroup=" + sValue.gs2Sql());

@@ -94,7 +94,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
         {
             int nID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
             string sRetVal = "$EntityDocumentCatalogs$" + 
-                DataMethods.gsGetDBValue(oClientInfo, "CatalogDesc", "tdDocumentCatalogs", "CatalogID=" + nID, "", Data.PublicEnums.wfEnumDataSources.wfCompanyDB);
+                DataMethods.gsGetDBValue(oClientInfo, "CatalogDesc", "tdDocumentCatalogs", "CatalogID=" + nID, "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return sRetVal;
         }
@@ -109,7 +109,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             {
                 if (XmlFunctions.gsGetXMLText(sParams, "chkSubCatalogs") == "-1")
                 {
-                    sTree = DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdDocumentCatalogs", "CatalogID=" + nID, "", Data.PublicEnums.wfEnumDataSources.wfCompanyDB);
+                    sTree = DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdDocumentCatalogs", "CatalogID=" + nID, "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sTree.bIsNotNullOrEmpty()) sRetVal = "DC.CatalogTree like " + (sTree + "%").gs2Sql();
                     else sRetVal = "DC.CatalogID=" + nID;
                 }

@@ -17,7 +17,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			int glCount = 0;			
 
 			//Anzahl der Datensätze abfragen
-			glCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdCustomers INNER JOIN tdAddresses ON tdAddresses.AddressID = tdCustomers.AddressID ", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfUserData);
+			glCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdCustomers INNER JOIN tdAddresses ON tdAddresses.AddressID = tdCustomers.AddressID ", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if(glCount > 0)
 			{
 				int glPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeOtherDocuments);
@@ -96,7 +96,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			"JOIN tdGroupAccounts ON tdGroupAccounts.GroupAccountName = tdCustomers.GroupAccount LEFT OUTER JOIN tdCostCenter ON "+
 			"tdCostCenter.CostCenterID=tdCustomers.CostCenter LEFT OUTER JOIN tdCostObjectives ON tdCostObjectives.CostObjectiveID="+
 			"tdCustomers.CostObjective ";
-			rsDataSource = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, glPageSize, sFields, sTables, sClause, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfUserData);
+			rsDataSource = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, glPageSize, sFields, sTables, sClause, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			return rsDataSource;
 		}
 

@@ -23,7 +23,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			msWithDATEVInfo = Sys.Xml.XmlFunctions.gsGetXMLText(sParams,"chkWithDATEVInfo","");
 
 			//Anzahl der Datensätze abfragen
-			glCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdImpersonalAccounts", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfUserData);
+			glCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdImpersonalAccounts", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if(glCount > 0)
 			{
 				int glPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeOtherDocuments);
@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			sFields += ", tdImpersonalAccounts.DATEVAccount, " +
 				"(SELECT 'x' FROM tdImpersonalAccounts D WHERE D.AccountID=tdImpersonalAccounts.AccountID AND D.DATEVAutomatic=-1 ) AS DATEVAuto ";
 			
-			rsDataSource = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, glPageSize, sFields, sTables, sClause, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfUserData);
+			rsDataSource = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, glPageSize, sFields, sTables, sClause, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
 
 			string[] Ret;

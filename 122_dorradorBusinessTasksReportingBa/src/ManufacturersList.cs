@@ -22,7 +22,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
         {
             string sResult = "";
             if (nInfoString == wfEnumRptInfoStrings.wfRptGroupValue)
-                sResult = DataMethods.gsGetDBValue(oClientInfo, "ManufacturerName", "tdManufacturers", "ManufacturerID=" + XmlFunctions.gsGetXMLText(sParams, "RptGroupValue").gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataFromShop);
+                sResult = DataMethods.gsGetDBValue(oClientInfo, "ManufacturerName", "tdManufacturers", "ManufacturerID=" + XmlFunctions.gsGetXMLText(sParams, "RptGroupValue").gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (sResult.bIsNotNullOrEmpty())
                 return sResult + "$entityManufacturers$";
             return "";
@@ -83,7 +83,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 sTables = "tdManufacturers Man LEFT OUTER JOIN tdProducts Prod ON Man.ManufacturerID=Prod.ManufacturerID";
             else
                 sTables = "tdManufacturers";
-            lItemCount = DataMethods.glGetDBCount(oClientInfo, sTables, msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataFromShop);
+            lItemCount = DataMethods.glGetDBCount(oClientInfo, sTables, msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lItemCount > 0)
             {
                 int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
@@ -115,7 +115,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                     sClause = sClause.gsClauseAnd("ProductGroup=" + sProductGroup.gs2Sql());
                 else
                 {
-                    string sGroupLevel = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataFromShop);
+                    string sGroupLevel = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sGroupLevel.bIsNotNullOrEmpty())
                         sClause = sClause.gsClauseAnd("ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sGroupLevel + "%").gs2Sql() + ")");
                     else

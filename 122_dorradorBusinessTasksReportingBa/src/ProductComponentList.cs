@@ -28,7 +28,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             int lPageSize;
             string sClause = msGetClause(oClientInfo, sParams);
 
-            lRecordCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), sClause, "*", DataEnums.wfEnumDataSources.dsUser);
+            lRecordCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), sClause, "*", DataEnums.wfEnumDataSources.wfDataSourceData);
             if (lRecordCount > 0)
             {
 
@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
             // Records holen
             oRst = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields,
-                msGetTables(oClientInfo, sParams), sClause, "", sSortClause, DataEnums.wfEnumDataSources.dsUser);
+                msGetTables(oClientInfo, sParams), sClause, "", sSortClause, DataEnums.wfEnumDataSources.wfDataSourceData);
 
             return oRst;
         }
@@ -111,7 +111,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
             if (nInfoString == PublicEnums.wfEnumRptInfoStrings.isGroupInfo)
             {
-                Recordset oRst = DataMethods.grsGetDBRecordset(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + XmlFunctions.gsGetXMLText(sParams, "RptGroupValue").gs2Sql(), "", "", DataEnums.wfEnumDataSources.dsUser);
+                Recordset oRst = DataMethods.grsGetDBRecordset(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + XmlFunctions.gsGetXMLText(sParams, "RptGroupValue").gs2Sql(), "", "", DataEnums.wfEnumDataSources.wfDataSourceData);
                 if (!oRst.EOF)
                 {
                     string[] sTranslations = { "Artikelnummer" };
@@ -156,7 +156,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                     sClause = DataTools.gsClauseAnd(sClause, "pm.ProductGroup=" + sTemp.gs2Sql());
                 else
                 {
-                    sGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sTemp.gs2Sql(), "", DataEnums.wfEnumDataSources.dsUser);
+                    sGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sTemp.gs2Sql(), "", DataEnums.wfEnumDataSources.wfDataSourceData);
                     if (sGroup.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause, "pm.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sGroup + "%").gs2Sql() + ")");
                     else

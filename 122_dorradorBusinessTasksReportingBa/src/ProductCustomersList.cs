@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
             if (nInfoString == PublicEnums.wfEnumRptInfoStrings.isGroupInfo)
             {
-                Recordset oRst = DataMethods.grsGetDBRecordset(oClientInfo, "ProductNumber,ManufacturerNumber,Matchcode,BaseUnit", "tdProducts", "ProductID=" + XmlFunctions.gsGetXMLText(sParams, "RptGroupValue").gs2Sql(), "", "" , DataEnums.wfEnumDataSources.dsUser);
+                Recordset oRst = DataMethods.grsGetDBRecordset(oClientInfo, "ProductNumber,ManufacturerNumber,Matchcode,BaseUnit", "tdProducts", "ProductID=" + XmlFunctions.gsGetXMLText(sParams, "RptGroupValue").gs2Sql(), "", "" , DataEnums.wfEnumDataSources.wfDataSourceData);
                 if (!oRst.EOF)
                 {
                     string sNumber = oRst.Fields["ManufacturerNumber"].sValue;
@@ -153,7 +153,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             int lRecordCount;
             int lPageSize;
             string sClause = msGetClause(oClientInfo, sParams);
-            lRecordCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", DataEnums.wfEnumDataSources.dsUser);
+            lRecordCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", DataEnums.wfEnumDataSources.wfDataSourceData);
             if (lRecordCount > 0)
             {
                 lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.psLarge);
@@ -215,7 +215,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                     sClause = DataTools.gsClauseAnd(sClause, "ProductGroup=" + sTemp);
                 else
                 {
-                    sGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sTemp, "", DataEnums.wfEnumDataSources.dsUser);
+                    sGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sTemp, "", DataEnums.wfEnumDataSources.wfDataSourceData);
                     if (sGroup.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause, "ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sGroup + "%").gs2Sql() + ")");
                     else
@@ -233,7 +233,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                     sClause = DataTools.gsClauseAnd(sClause, "CustomerGroup=" + sTemp);
                 else
                 {
-                    sGroup = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sTemp, "", DataEnums.wfEnumDataSources.dsUser);
+                    sGroup = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sTemp, "", DataEnums.wfEnumDataSources.wfDataSourceData);
                     if (sGroup.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause, "CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (sGroup + "%").gs2Sql() + ")");
                     else

@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			string sGetRptInfoString = "";
 			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoHeader)
 			{
-				Sys.Data.Recordset rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "ProductNumber,Matchcode,BaseUnit", "tdProducts", "ProductID=" + Tools.DataTypeFunctions.glCInt(Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfClientData);
+				Sys.Data.Recordset rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "ProductNumber,Matchcode,BaseUnit", "tdProducts", "ProductID=" + Tools.DataTypeFunctions.glCInt(Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (!rs.EOF)
 				{
                     string[] arr = new string[] { "Artikelnummer", "Kurzbezeichnung", "Basismengeneinheit" };
@@ -180,7 +180,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             {
                 sSQL += "LEFT JOIN tdProductSupplierDiscounts sd ON tdProductSuppliers.SupplierID=sd.SupplierID AND tdProductSuppliers.ProductID=sd.ProductID ";
             }
-            lCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, sSQL, sClause, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfClientData);
+            lCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, sSQL, sClause, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lCount > 0)
             {
                 lPageLen = Main.Settings.glGetPageSize(oClientInfo);
@@ -222,7 +222,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 }
                 else
                 {
-                    sTree = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sGroup, "", Sys.Data.PublicEnums.wfEnumDataSources.wfClientData);
+                    sTree = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sGroup, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (Sys.Data.Extensions.bIsNotNullOrEmpty(sTree))
                     {
                         msGetClause = Sys.Data.DataTools.gsClauseAnd(msGetClause, "ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + Sys.Data.Extensions.gs2Sql(sTree + "%") + ")");
@@ -245,7 +245,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 }
                 else
                 {
-                    sTree = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sGroup, "", Sys.Data.PublicEnums.wfEnumDataSources.wfClientData);
+                    sTree = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sGroup, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (Sys.Data.Extensions.bIsNotNullOrEmpty(sTree))
                     {
                         msGetClause = Sys.Data.DataTools.gsClauseAnd(msGetClause, "SupplierGroup IN (SELECT SupplierGroupName FROM tdSupplierGroups WHERE SupplierGroupTree LIKE " + Sys.Data.Extensions.gs2Sql(sTree + "%") + ")");

@@ -14,7 +14,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
             lRelationType = XmlFunctions.gsGetXMLText(sParams, "cboRelationType").glCInt();
-            int lItemCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(), msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataFromShop);
+            int lItemCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(), msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lItemCount > 0)
             {
                 int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             sSelect = "P.ProductID AS RptGroupProduct, SP.ProductID AS EntityProducts, SP.ProductNumber, SP.Matchcode, PU.ProductUsageDesc";
             tables = msGetTables();
             sClause = msGetClause(oClientInfo, sParams);
-            rsResult = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, tables, sClause, "", "P.ProductID, P.ProductNumber", Sys.Data.PublicEnums.wfEnumDataSources.wfDataFromShop);
+            rsResult = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, tables, sClause, "", "P.ProductID, P.ProductNumber", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return rsResult;
         }
 
@@ -66,7 +66,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             int lProductID = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue").glCInt();
             string sResult = "";
             if (lProductID > 0)
-                sResult = "$entityProducts$ " + DataMethods.gsGetDBValue(oClientInfo, "ProductNumber + '; ' + Matchcode", "tdProducts", "ProductID=" + lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataFromShop);
+                sResult = "$entityProducts$ " + DataMethods.gsGetDBValue(oClientInfo, "ProductNumber + '; ' + Matchcode", "tdProducts", "ProductID=" + lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return sResult;
         }
 
@@ -92,7 +92,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                     sClause = sClause.gsClauseAnd("P.ProductGroup=" + sProductGroup.gs2Sql());
                 else
                 {
-                    string sGroupLevel = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataFromShop);
+                    string sGroupLevel = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sGroupLevel.bIsNotNullOrEmpty())
                         sClause = sClause.gsClauseAnd("P.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sGroupLevel + "%").gs2Sql() + ")");
                     else

@@ -25,7 +25,7 @@ string wfIRptInterface.IRptInterface.gsGetRptInfoString(Sys.Data.ClientInfo oCli
                                                                       " AND tdCustomers.AddressID=tdAddresses.AddressID"+
                                                                       " AND tdProjects.DivisionNr=tdDivisions.DivisionID",
                                                                       "","",
-                                                                      Sys.Data.PublicEnums.wfEnumDataSources.wfDS_Default);
+                                                                      Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
     if (!rs.EOF)
     {
       System.Text.StringBuilder sb= new System.Text.StringBuilder(rs.get_Fields("ProjectNumber").sValue);
@@ -110,7 +110,7 @@ Sys.Data.Recordset wfIRptInterface.IRptInterface.grsGetRptBody(Sys.Data.ClientIn
                                                                       "tdProjectOrderPos",
                                                                       "ProjectID=" + lProjectID.ToString(),
                                                                       decimal.Zero,
-                                                                      Sys.Data.PublicEnums.wfEnumDataSources.wfDS_Default);
+                                                                      Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         rs[4].Value = cSalesInternalValue;
         rs[5].Value = -cSalesInternalValue2;
         rs[6].Value = -cPurchaseInternalValue;
@@ -291,7 +291,7 @@ wfIRptInterface.clsRptFooter wfIRptInterface.IRptInterface.goGetRptFooter(Sys.Da
                                                           "tdProjectOrderPos",
                                                           "ProjectID=" + lProjectID.ToString(),
                                                           decimal.Zero,
-                                                          Sys.Data.PublicEnums.wfEnumDataSources.wfDS_Default);
+                                                          Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
     rs.MoveNext();
   }//while not rs.eof
   if (Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboDetails",string.Empty)=="0")
@@ -334,7 +334,7 @@ wfIRptInterface.clsRptFooter wfIRptInterface.IRptInterface.goGetRptGroupFooter(S
                                                           "tdProjectOrderPos",
                                                           "ProjectID=" + lProjectID.ToString(),
                                                           decimal.Zero,
-                                                          Sys.Data.PublicEnums.wfEnumDataSources.wfDS_Default);
+                                                          Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
     oFooter.gAddItem(Sys.Tools.DataTypeFunctions.gsFormatNumber(cSalesInternalValue , 2), wfIRptInterface.PublicEnums.wfEnumAligns.wfERA_Right);
     oFooter.gAddItem(Sys.Tools.DataTypeFunctions.gsFormatNumber(-cSalesInternalValue2 , 2), wfIRptInterface.PublicEnums.wfEnumAligns.wfERA_Right);
     oFooter.gAddItem(Sys.Tools.DataTypeFunctions.gsFormatNumber(-cPurchaseInternalValue , 2), wfIRptInterface.PublicEnums.wfEnumAligns.wfERA_Right);
@@ -370,7 +370,7 @@ int wfIRptInterface.IRptInterface.glGetRptPageCount(Sys.Data.ClientInfo oClientI
                                            "tdProjects",
                                            sClause,
                                            "*",
-                                           Sys.Data.PublicEnums.wfEnumDataSources.wfDS_Default);
+                                           Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
   }
   else
   {
@@ -383,7 +383,7 @@ int wfIRptInterface.IRptInterface.glGetRptPageCount(Sys.Data.ClientInfo oClientI
                                                sTables,
                                                sClauseSO,
                                                "*",
-                                               Sys.Data.PublicEnums.wfEnumDataSources.wfDS_Default);
+                                               Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
     sTables= "tdProjects INNER JOIN tdPurchaseOrders po  ON 1=1";
     if (!bAllInfo)
       sTables += " inner join tdPurchaseOrderTypes t on po.OrderType=t.OrderType AND t.Fincancials<>0";
@@ -393,13 +393,13 @@ int wfIRptInterface.IRptInterface.glGetRptPageCount(Sys.Data.ClientInfo oClientI
                                                sTables,
                                                sClauseSO,
                                                "*",
-                                               Sys.Data.PublicEnums.wfEnumDataSources.wfDS_Default);
+                                               Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
     sTables= "tdProjects INNER JOIN tdProjectOrderPos pop INNER JOIN tdProducts p ON pop.ProductID=p.ProductID ON tdProjects.ProjectID=pop.ProjectID";
     lCount +=Sys.Data.DataMethods.glGetDBCount(oClientInfo,
                                                sTables,
                                                sClause,
                                                "*",
-                                               Sys.Data.PublicEnums.wfEnumDataSources.wfDS_Default);
+                                               Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
   }//if show    
   if (lCount > 0)
   {

@@ -41,7 +41,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 Recordset rsProject = DataMethods.grsGetDBRecordset(oClientInfo, "tdProjects.ProjectNumber,tdProjects.Matchcode as Description,tdCustomers.CustomerNumber,tdAddresses.Matchcode," +
                     "tdProjects.IsCompleted,tdProjects.StartDate, tdDivisions.DivisionDesc,tdProjects.ProjectGroup,tdProjects.ProjectState", "tdProjects,tdCustomers,tdAddresses,tdDivisions", 
                     $"tdProjects.ProjectID={ lProjectID} AND tdProjects.CustomerID=tdCustomers.CustomerID " +
-                    "AND tdCustomers.AddressID=tdAddresses.AddressID AND tdProjects.DivisionNr=tdDivisions.DivisionID", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfTransactionData);
+                    "AND tdCustomers.AddressID=tdAddresses.AddressID AND tdProjects.DivisionNr=tdDivisions.DivisionID", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!rsProject.EOF)
                 {
                     sRetValue = rsProject.get_Fields("ProjectNumber").sValue;
@@ -250,20 +250,20 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 lFrom += " JOIN tdProjectGroups ON tdProjects.ProjectGroup = tdProjectGroups.ProjectGroupName ";
 
             if ((XmlFunctions.gsGetXMLText(sParams, "chkOrders", "")).bIsNullOrEmpty())
-                lRetValue = DataMethods.glGetDBCount(oClientInfo, lFrom, msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfTransactionData);
+                lRetValue = DataMethods.glGetDBCount(oClientInfo, lFrom, msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             else
             {
                 sClause = lFrom + " INNER JOIN tdCustomers ON tdProjects.CustomerID=tdCustomers.CustomerID INNER JOIN tdDivisions ON tdProjects.DivisionNr=tdDivisions.DivisionID" +
                 " INNER JOIN tdSalesOrders on tdProjects.ProjectID=tdSalesOrders.ProjectID";
-                lRetValue = DataMethods.glGetDBCount(oClientInfo, sClause, msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfTransactionData);
+                lRetValue = DataMethods.glGetDBCount(oClientInfo, sClause, msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 sClause = lFrom + " INNER JOIN tdCustomers ON tdProjects.CustomerID=tdCustomers.CustomerID INNER JOIN tdDivisions ON tdProjects.DivisionNr=tdDivisions.DivisionID" +
                 " INNER JOIN tdPurchaseOrders on tdProjects.ProjectID=tdPurchaseOrders.ProjectID";
-                lRetValue += DataMethods.glGetDBCount(oClientInfo, sClause, msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfTransactionData);
+                lRetValue += DataMethods.glGetDBCount(oClientInfo, sClause, msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 sClause = lFrom + " INNER JOIN tdCustomers ON tdProjects.CustomerID=tdCustomers.CustomerID INNER JOIN tdDivisions ON tdProjects.DivisionNr=tdDivisions.DivisionID" +
                 " LEFT JOIN tdPurchaseOrders on tdProjects.ProjectID=tdPurchaseOrders.ProjectID LEFT JOIN tdSalesOrders on tdProjects.ProjectID=tdSalesOrders.ProjectID";
-                lRetValue += DataMethods.glGetDBCount(oClientInfo, sClause, DataTools.gsClauseAnd(msGetClause(oClientInfo, sParams), " tdPurchaseOrders.OrderID IS NULL AND tdSalesOrders.OrderID IS NULL"), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfTransactionData);
+                lRetValue += DataMethods.glGetDBCount(oClientInfo, sClause, DataTools.gsClauseAnd(msGetClause(oClientInfo, sParams), " tdPurchaseOrders.OrderID IS NULL AND tdSalesOrders.OrderID IS NULL"), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             }
             if (lRetValue > 0)
@@ -316,7 +316,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 if (sRetValue.bIsNotNullOrEmpty())
                 {
                     if (XmlFunctions.gsGetXMLText(sParams, "chkProjectSubGroups", "") == "-1")
-                        sProjectGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProjectGroupTree", "tdProjectGroups", "tdProjectGroups.ProjectGroupName = " + sRetValue.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfTransactionData);
+                        sProjectGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProjectGroupTree", "tdProjectGroups", "tdProjectGroups.ProjectGroupName = " + sRetValue.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sProjectGroupTree.Trim().bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause, "tdProjectGroups.ProjectGroupTree LIKE " + (sProjectGroupTree + "%").gs2Sql());
                     else

@@ -150,7 +150,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 sFrom = "tdSuppliers INNER JOIN tdAddresses ON (tdAddresses.AddressID=tdSuppliers.AddressID)";
             if (mbAddBankData(oClientInfo))
                 sFrom += " LEFT JOIN tdBankDataS bd ON (bd.SupplierID=tdSuppliers.SupplierID)";
-            lRows = DataMethods.glGetDBCount(oClientInfo, sFrom, msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDSAddresses);
+            lRows = DataMethods.glGetDBCount(oClientInfo, sFrom, msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lRows > 0)
             {
                 lPages = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPSSuppliers);
@@ -198,7 +198,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                     sClause = DataTools.gsClauseAnd(sClause, "SupplierGroup=" + sGrp.gs2Sql());
                 else
                 {
-                    string sNodePath = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sGrp.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDSAddresses);
+                    string sNodePath = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sGrp.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sNodePath.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause, "SupplierGroup IN (SELECT SupplierGroupName FROM tdSupplierGroups WHERE SupplierGroupTree LIKE " + (sNodePath + "%").gs2Sql() + ")");
                     else

@@ -21,16 +21,16 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
             if (psCostCenterFromExt.Length > 0) {
                 // If the entered number does not match any cost center, the lookup returns 0,
                 // which is then passed to the description lookup.
-                plngCostCenterFrom = DataMethods.glGetDBValue(oClientInfo, "CostCenterID", "tdCostCenter", "CostCenterNumber=" + DataTools.gsStr2Sql(psCostCenterFromExt), 0, wfEnumDataSources.wfSourceLocal);
+                plngCostCenterFrom = DataMethods.glGetDBValue(oClientInfo, "CostCenterID", "tdCostCenter", "CostCenterNumber=" + DataTools.gsStr2Sql(psCostCenterFromExt), 0, wfEnumDataSources.wfDataSourceData);
             } else {
-                plngCostCenterFrom = DataMethods.glGetDBValue(oClientInfo, "CostCenterID", "tdCostCenter", "CostCenterNumber= (select MIN(CostCenterNumber)  from tdCostCenter)", 0, wfEnumDataSources.wfSourceLocal);
+                plngCostCenterFrom = DataMethods.glGetDBValue(oClientInfo, "CostCenterID", "tdCostCenter", "CostCenterNumber= (select MIN(CostCenterNumber)  from tdCostCenter)", 0, wfEnumDataSources.wfDataSourceData);
             }
             int plngCostCenterTo;
             string psCostCenterToExt = XmlFunctions.gsGetXMLText(sParams, "txtCostCenterToExt", "");
             if (psCostCenterToExt.Length > 0) {
-                plngCostCenterTo = DataMethods.glGetDBValue(oClientInfo, "CostCenterID", "tdCostCenter", "CostCenterNumber=" + DataTools.gsStr2Sql(psCostCenterToExt), 0, wfEnumDataSources.wfSourceLocal);
+                plngCostCenterTo = DataMethods.glGetDBValue(oClientInfo, "CostCenterID", "tdCostCenter", "CostCenterNumber=" + DataTools.gsStr2Sql(psCostCenterToExt), 0, wfEnumDataSources.wfDataSourceData);
             } else {
-                plngCostCenterTo = DataMethods.glGetDBValue(oClientInfo, "CostCenterID", "tdCostCenter", "CostCenterNumber= (select MAX(CostCenterNumber)  from tdCostCenter)", 0, wfEnumDataSources.wfSourceLocal);
+                plngCostCenterTo = DataMethods.glGetDBValue(oClientInfo, "CostCenterID", "tdCostCenter", "CostCenterNumber= (select MAX(CostCenterNumber)  from tdCostCenter)", 0, wfEnumDataSources.wfDataSourceData);
             }
             const string cEntity = "CostCenter";
             string psCaption = Dictionary.gsTranslate(oClientInfo, "Kostenstellenjournale von") + " " + 
@@ -165,7 +165,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
                string DataTables = "tdBookingJournalCostAcc jc LEFT JOIN tdBookingJournalPos j ON jc.JournalPosID=j.PosID LEFT JOIN tdImpersonalAccounts i on jc.ImpersonalAccountID=i.AccountID INNER JOIN tdCostCenter cc on jc.CostCenter=cc.CostCenterID ";
                string Clause = msGetClause(oClientInfo,sParams);
 
-                Recordset recSum = DataMethods.grsGetDBRecordset(oClientInfo, Summen, DataTables,  Clause, "", "", wfEnumDataSources.wfSourceLocal);
+                Recordset recSum = DataMethods.grsGetDBRecordset(oClientInfo, Summen, DataTables,  Clause, "", "", wfEnumDataSources.wfDataSourceData);
                 // An aggregate query without GROUP BY always returns one row. This check guards
                 // against a recordset with no rows at all. If nothing matches, the sums are NULL,
                 // and cValue then decides what value the totals get.
@@ -180,7 +180,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
                         // foreign-currency total is only meaningful when all rows share one
                         // currency. With two or more currencies, the four currency cells are left
                         // blank instead of adding amounts in different currencies together.
-                        recSum = DataMethods.grsGetDBRecordset(oClientInfo,"jc.CurrUnit" , DataTables, Clause, "jc.CurrUnit", "" , wfEnumDataSources.wfSourceLocal);
+                        recSum = DataMethods.grsGetDBRecordset(oClientInfo,"jc.CurrUnit" , DataTables, Clause, "jc.CurrUnit", "" , wfEnumDataSources.wfDataSourceData);
                         if ( recSum.RecordCount == 1 ) {
                             psCurrUnit = recSum[0].sValue;
                             blnOneWKZ = true;
@@ -236,7 +236,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
             // The body query is wrapped as a derived table so the count also works for the grouped
             // compact view. There it counts groups, which matches what grsGetRptBody pages over.
             // Order is omitted because ORDER BY is not allowed inside a derived table without TOP.
-            int lngCount = DataMethods.glGetDBCount(oClientInfo, "(" + msGetSQL(oClientInfo, sParams, false) + ") as list", "", "*", wfEnumDataSources.wfSourceLocal);
+            int lngCount = DataMethods.glGetDBCount(oClientInfo, "(" + msGetSQL(oClientInfo, sParams, false) + ") as list", "", "*", wfEnumDataSources.wfDataSourceData);
             if (lngCount > 0) {
                 // Größe der Seitenausschnitte einholen
                 int lngPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageReportDetail);
@@ -369,7 +369,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
                // The group total uses the report filter narrowed to this one cost center, so it
                // matches the rows printed under that group header.
                lsClause = DataTools.gsClauseAnd(lsClause, "cc.CostCenterID =" + pnCostCenterID );
-             Recordset recSum = DataMethods.grsGetDBRecordset(oClientInfo, Summen, DataTables,  lsClause, "", "", wfEnumDataSources.wfSourceLocal);
+             Recordset recSum = DataMethods.grsGetDBRecordset(oClientInfo, Summen, DataTables,  lsClause, "", "", wfEnumDataSources.wfDataSourceData);
 
             if (!recSum.EOF)
             {
@@ -380,7 +380,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
                 {
                     psSumDebit = recSum["SumDebit"].cValue;
                     psSumCredit = recSum["SumCredit"].cValue;
-                    recSum = DataMethods.grsGetDBRecordset(oClientInfo,"jc.CurrUnit" , DataTables, lsClause, "jc.CurrUnit", "" , wfEnumDataSources.wfSourceLocal);
+                    recSum = DataMethods.grsGetDBRecordset(oClientInfo,"jc.CurrUnit" , DataTables, lsClause, "jc.CurrUnit", "" , wfEnumDataSources.wfDataSourceData);
                     if ( recSum.RecordCount == 1 ) {
                         psCurrUnit = recSum[0].sValue;
                         blnOneWKZ = true;
@@ -469,7 +469,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
                     psClause = DataTools.gsClauseAnd(psClause, "cc.CostCenterGroup=" + psCostCenterGroup);
                 } else {
                     // inkl. Untergruppen
-                    string psParentGroup = DataMethods.gsGetDBValue(oClientInfo, "CostCenterGroupTree", "tdCostCenterGroups", "CostCenterGroupName=" + psCostCenterGroup, "", wfEnumDataSources.wfSourceLocal);
+                    string psParentGroup = DataMethods.gsGetDBValue(oClientInfo, "CostCenterGroupTree", "tdCostCenterGroups", "CostCenterGroupName=" + psCostCenterGroup, "", wfEnumDataSources.wfDataSourceData);
                     if (psParentGroup.bIsNotNullOrEmpty()) {
                         psClause = DataTools.gsClauseAnd(psClause, "cc.CostCenterGroup IN (SELECT CostCenterGroupName FROM tdCostCenterGroups WHERE CostCenterGroupTree LIKE " + (psParentGroup + "%").gs2Sql() + ")");
                     } else

@@ -17,7 +17,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       string sRptCaption;
       var lAddressID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtAddressID"));
       var sMatchcode = DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdAddresses",
-        "AddressID=" + lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfLocal);
+        "AddressID=" + lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
       // Kopfzeilenbeschreibungen zurückgeben
       sRptCaption = Dictionary.gsTranslate(oClientInfo, "Kontaktliste zu Adresse") + " " +
@@ -107,7 +107,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         rs.get_Item("TypeDesc").Value = Dictionary.gsTranslateUserLanguage(oClientInfo, rs.get_Item("TypeDesc").sValue);
         rs.get_Item("TopicDesc").Value = Dictionary.gsTranslateUserLanguage(oClientInfo, rs.get_Item("TopicDesc").sValue);
         rs.get_Item("ResultDesc").Value = Dictionary.gsTranslateUserLanguage(oClientInfo, rs.get_Item("ResultDesc").sValue);
-        rs.get_Item("UserName").Value = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials=" + DataTools.gsStr2Sql(rs.get_Item("UserName").sValue), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfMasterDBOnly);
+        rs.get_Item("UserName").Value = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials=" + DataTools.gsStr2Sql(rs.get_Item("UserName").sValue), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         rs.MoveNext();
       }
 

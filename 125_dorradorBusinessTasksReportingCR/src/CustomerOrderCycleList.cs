@@ -85,7 +85,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			else if (sSortBy == "DelayDesc") sSortBy = "Datediff(d," + sLastOrderDateClause + ", GetDate())-c.OrderCycle DESC";
 			else if (sSortBy.bIsNotNullOrEmpty() && !Regex.IsMatch(sSortBy, @"^[\w\.\, ]+$")) sSortBy = "";
 
-			rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, (Convert.ToInt32(sPageSize)), sFields, sTables, sClause, "", sSortBy, wfEnumDataSources.cnsql);
+			rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, (Convert.ToInt32(sPageSize)), sFields, sTables, sClause, "", sSortBy, wfEnumDataSources.wfDataSourceData);
 
 			return rs;
 		}
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			// where
 			sClause = msGetClause(oClientInfo, sParams);
 
-			lCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, sFieldNames, wfEnumDataSources.cnsql);
+			lCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, sFieldNames, wfEnumDataSources.wfDataSourceData);
 			// This is ceiling division. Example: 101 customers at a page size of 50 give (100 /
 			// 50) + 1 = 3 pages. The count uses the same tables and clause as the body, so page
 			// numbers line up with the rows.
@@ -152,7 +152,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 					sCustomerGroup = "CustomerGroup=" + sGroupClause.gs2Sql();
 				else
 				{
-					sCustomerGroupTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sGroupClause.gs2Sql(), "", wfEnumDataSources.cnsql);
+					sCustomerGroupTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sGroupClause.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
 					if (sCustomerGroupTree.bIsNotNullOrEmpty())
 						sCustomerGroup = "CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (sCustomerGroupTree + "%").gs2Sql() + ")";
 					else sCustomerGroup = "CustomerGroup=" + sGroupClause.gs2Sql();

@@ -137,7 +137,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         else
         {
           sGroupTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups",
-            "CustomerGroupName=" + sGroup.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfLocal);
+            "CustomerGroupName=" + sGroup.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
           if (sGroupTree.bIsNotNullOrEmpty())
             sClause = DataTools.gsClauseAnd(sClause, "CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (sGroupTree + "%").gs2Sql() + ")");
           else

@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sGebiet;
 
             sGebiet = XmlFunctions.gsGetXMLText(sParams, "cboSalesDistrictID", "");
-            sGebiet = DataMethods.gsGetDBValue(oClientInfo, "SalesDistrictDesc", "tdSalesDistricts", "SalesDistrictID=" + DataTypeFunctions.glCInt(sGebiet).ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSource_Database);
+            sGebiet = DataMethods.gsGetDBValue(oClientInfo, "SalesDistrictDesc", "tdSalesDistricts", "SalesDistrictID=" + DataTypeFunctions.glCInt(sGebiet).ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (XmlFunctions.gsGetXMLText(sParams, "chkDetails", "").bIsNullOrEmpty())
             {
@@ -292,7 +292,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             	}
                 else
                 {	//also sub categories
-                	sCustomerGroupTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sCustomerGroup.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSource_Database);
+                	sCustomerGroupTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sCustomerGroup.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				    if (sCustomerGroupTree.bIsNotNullOrEmpty())
                     {
                         sClause = DataTools.gsClauseAnd(sClause, "tdCustomers.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (sCustomerGroupTree + "%").gs2Sql() + ")");

@@ -170,7 +170,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 			// Pages are counted by distinct product, because the body groups by ProductID and
 			// returns one row per product.
-			lCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "DISTINCT tdStatSalesDetail.ProductID", wfEnumDataSources.cnsql);
+			lCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "DISTINCT tdStatSalesDetail.ProductID", wfEnumDataSources.wfDataSourceData);
 
 			// This is ceiling division. Example: 0 products gives 0 pages, and 51 products at a
 			// page size of 50 gives 2.
@@ -220,7 +220,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 					sClause = DataTools.gsClauseAnd(sClause, "tdProducts.ProductGroup=" + sProductGroup.gs2Sql());
 				else
 				{
-					sProdGrpTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", wfEnumDataSources.cnsql);
+					sProdGrpTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
 					if (sProdGrpTree.bIsNotNullOrEmpty())
 						sClause = DataTools.gsClauseAnd(sClause, "tdProducts.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sProdGrpTree + "%").gs2Sql() + ")");
 					else sClause = DataTools.gsClauseAnd(sClause, "tdProducts.ProductGroup=" + sProductGroup.gs2Sql());
@@ -257,8 +257,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 			// The lookup goes from user account to employee address to active rep. It yields 0
 			// when any step finds nothing.
-			lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdEmployees", "UserAccount=" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), 0, wfEnumDataSources.cnsql);
-			lRepresentativeID = DataMethods.glGetDBValue(oClientInfo, "RepresentativeID", "tdRepresentatives", "InActive=0 AND AddressID=" + lAddressID.ToString(), 0, wfEnumDataSources.cnsql);
+			lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdEmployees", "UserAccount=" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
+			lRepresentativeID = DataMethods.glGetDBValue(oClientInfo, "RepresentativeID", "tdRepresentatives", "InActive=0 AND AddressID=" + lAddressID.ToString(), 0, wfEnumDataSources.wfDataSourceData);
 			return lRepresentativeID;
 		}
 	}

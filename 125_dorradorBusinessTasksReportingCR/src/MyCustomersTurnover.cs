@@ -130,7 +130,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       string groupby = "c.CustomerID, c.CustomerNumber, a.Matchcode, a.Name1, a.Street"
      + ", a.Country, a.PostalCode, a.City, s.CustomerID";
 
-      return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, pagesize, fields, tables, where, groupby, order, Sys.Data.PublicEnums.wfEnumDataSources.wfERP);
+      return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, pagesize, fields, tables, where, groupby, order, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
     }
 
     clsRptFooter IRptInterface.goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
@@ -172,7 +172,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
       string where = msGetClause(oClientInfo, sParams);
       string groupby = "";
-      Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, tables, where, groupby, "", Sys.Data.PublicEnums.wfEnumDataSources.wfERP);
+      Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, tables, where, groupby, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
       // With no rows the footer holds only the label and empty cells.
       if (!rs.EOF)
       {
@@ -227,7 +227,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       tables = msGetTables(oClientInfo, sParams);
       where = msGetClause(oClientInfo, sParams);
       groupby = "c.CustomerID";
-      rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, tables, where, groupby, "", Sys.Data.PublicEnums.wfEnumDataSources.wfERP);
+      rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, tables, where, groupby, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
       result = rs.RecordCount;
       rs.Close();
 
@@ -299,7 +299,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
           tmp = "c.CustomerGroup=" + customerGroup.gs2Sql();
         else
         {
-          string sTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + customerGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfERP);
+          string sTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + customerGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
           if (sTree.bIsNotNullOrEmpty())
             tmp = "c.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (sTree + "%").gs2Sql() + ")";
           else
@@ -350,8 +350,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
     private int mlGetRepresentativeID(ClientInfo oClientInfo)
     {
       int result;
-      result = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdEmployees", "UserAccount=" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfERP);
-      result = DataMethods.glGetDBValue(oClientInfo, "RepresentativeID", "tdRepresentatives", "InActive=0 AND AddressID=" + result.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfERP);
+      result = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdEmployees", "UserAccount=" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+      result = DataMethods.glGetDBValue(oClientInfo, "RepresentativeID", "tdRepresentatives", "InActive=0 AND AddressID=" + result.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
       return result;
     }

@@ -17,7 +17,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			if (XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "").bIsNullOrEmpty())
 				sGetRptCaption += " " + 
 					DataMethods.gsGetDBValue(oClientInfo, "DivisionDesc", "tdDivisions", 
-					"DivisionID=" + oClientInfo.oClientProperties.lDivisionNr.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.DataSource_DBSystem);
+					"DivisionID=" + oClientInfo.oClientProperties.lDivisionNr.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			return sGetRptCaption;
 
@@ -272,7 +272,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 					sClause = sClause.gsClauseAnd("tdCustomers.CustomerGroup=" + DataTools.gsStr2Sql(sGroup));
 				else
 				{
-					sSource = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sGroup), "", Sys.Data.PublicEnums.wfEnumDataSources.DataSource_DBSystem);
+					sSource = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sGroup), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if(sSource.bIsNotNullOrEmpty())
 						sClause = sClause.gsClauseAnd("tdCustomers.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (sSource + "%").gs2Sql() + ")");
 					else
@@ -293,7 +293,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 					sClause = sClause.gsClauseAnd( sProdGroupFieldPrefix + "Productgroup=" + DataTools.gsStr2Sql(sGroup));
 				else
 				{
-					sSource = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + DataTools.gsStr2Sql(sGroup), "", Sys.Data.PublicEnums.wfEnumDataSources.DataSource_DBSystem);
+					sSource = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + DataTools.gsStr2Sql(sGroup), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if(sSource.bIsNotNullOrEmpty())
 						sClause = sClause.gsClauseAnd( sProdGroupFieldPrefix + "Productgroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sSource + "%").gs2Sql() + ")");
 					else
@@ -329,7 +329,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			{
 				if(sChkPhase == "-1")
 				{
-					lPhaseValue = DataMethods.glGetDBValue(oClientInfo, "PhaseValue", "tdSalesOpportunitySalesPhases", "PhaseID=" + DataTypeFunctions.glCInt(sPhase), 0, Sys.Data.PublicEnums.wfEnumDataSources.DataSource_DBSystem);
+					lPhaseValue = DataMethods.glGetDBValue(oClientInfo, "PhaseValue", "tdSalesOpportunitySalesPhases", "PhaseID=" + DataTypeFunctions.glCInt(sPhase), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					sClause = sClause.gsClauseAnd("tdSalesOpportunitySalesPhases.PhaseValue>=" + lPhaseValue.ToString());
 				}
 				else

@@ -61,7 +61,7 @@ public class OppsList : IRptInterface
     {
         string functionReturnValue = Dictionary.gsTranslate(oClientInfo, "Auftragschancenliste");
         if (XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "").bIsNullOrEmpty())
-            functionReturnValue = functionReturnValue + " " + DataMethods.gsGetDBValue(oClientInfo, "DivisionDesc", "tdDivisions", "DivisionID=" + oClientInfo.oClientProperties.lDivisionNr, "", wfEnumDataSources.DataPools);
+            functionReturnValue = functionReturnValue + " " + DataMethods.gsGetDBValue(oClientInfo, "DivisionDesc", "tdDivisions", "DivisionID=" + oClientInfo.oClientProperties.lDivisionNr, "", wfEnumDataSources.wfDataSourceData);
         return functionReturnValue;
     }
 
@@ -90,7 +90,7 @@ public class OppsList : IRptInterface
                 }
                 else
                 {
-                    sGroup = DataMethods.gsGetDBValue(oClientInfo, "CONVERT(varchar,c.CustomerNumber) + ' - ' + CONVERT(varchar,a.Matchcode)", "tdcustomers c inner join tdaddresses a on c.addressid = a.addressid", "CustomerID=" + sGroup.glCInt(), "", wfEnumDataSources.DataPools);
+                    sGroup = DataMethods.gsGetDBValue(oClientInfo, "CONVERT(varchar,c.CustomerNumber) + ' - ' + CONVERT(varchar,a.Matchcode)", "tdcustomers c inner join tdaddresses a on c.addressid = a.addressid", "CustomerID=" + sGroup.glCInt(), "", wfEnumDataSources.wfDataSourceData);
                     return sGroup;
                 }
             }
@@ -420,7 +420,7 @@ public class OppsList : IRptInterface
             }
             else
             {
-                sVal = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sGroup.gs2Sql(), "", wfEnumDataSources.DataPools);
+                sVal = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sGroup.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
                 if (sVal.bIsNotNullOrEmpty())
                     strClause = DataTools.gsClauseAnd(strClause, "tdCustomers.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (sVal + "%").gs2Sql() + ")");
                 else
@@ -454,7 +454,7 @@ public class OppsList : IRptInterface
             if (sChkSub == "-1")
             {
                 int lValue;
-                lValue = DataMethods.glGetDBValue(oClientInfo, "PhaseValue", "tdSalesOpportunitySalesPhases", "PhaseID=" + sSub.glCInt(), 0, wfEnumDataSources.DataPools);
+                lValue = DataMethods.glGetDBValue(oClientInfo, "PhaseValue", "tdSalesOpportunitySalesPhases", "PhaseID=" + sSub.glCInt(), 0, wfEnumDataSources.wfDataSourceData);
                 strClause = DataTools.gsClauseAnd(strClause, "tdSalesOpportunitySalesPhases.PhaseValue>=" + lValue);
             }
             else

@@ -15,7 +15,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 		string IRptInterface.gsGetRptCaption(ClientInfo oClientInfo,String sParams)
 		{
 			String sRet = Dictionary.gsTranslate(oClientInfo,"Chancenbewertungsliste");
-			if (XmlFunctions.gsGetXMLText(sParams,"chkAllDivisions","").bIsNullOrEmpty()) sRet = sRet + " " + DataMethods.gsGetDBValue(oClientInfo,"DivisionDesc","tdDivisions","DivisionID="+oClientInfo.oClientProperties.lDivisionNr,"",(Sys.Data.PublicEnums.wfEnumDataSources.dbTDDatabase));
+			if (XmlFunctions.gsGetXMLText(sParams,"chkAllDivisions","").bIsNullOrEmpty()) sRet = sRet + " " + DataMethods.gsGetDBValue(oClientInfo,"DivisionDesc","tdDivisions","DivisionID="+oClientInfo.oClientProperties.lDivisionNr,"",(Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 			return sRet;
 		}
 
@@ -181,7 +181,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			{
 				if (XmlFunctions.gsGetXMLText(sParams,"chkSubGroups","").bIsNullOrEmpty()) sRet = DataTools.gsClauseAnd(sRet,"CustomerGroup="+sGrp.gs2Sql()); else
 				{
-					sSubGrps = DataMethods.gsGetDBValue(oClientInfo,"CustomerGroupTree","tdCustomerGroups","CustomerGroupName="+sGrp.gs2Sql(),"",(Sys.Data.PublicEnums.wfEnumDataSources.dbTDDatabase));
+					sSubGrps = DataMethods.gsGetDBValue(oClientInfo,"CustomerGroupTree","tdCustomerGroups","CustomerGroupName="+sGrp.gs2Sql(),"",(Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 					if (sSubGrps.bIsNotNullOrEmpty()) sRet = DataTools.gsClauseAnd(sRet,"CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups "+"WHERE CustomerGroupTree LIKE "+(sSubGrps+"%").gs2Sql()+")"); else sRet = DataTools.gsClauseAnd(sRet,"CustomerGroup="+sGrp.gs2Sql());
 				};
 			}
@@ -203,7 +203,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			{
 				if (sSubPhases=="-1")
 				{
-					lPhaseValue = DataMethods.glGetDBValue(oClientInfo,"PhaseValue","tdSalesOpportunitySalesPhases","PhaseID="+DataTypeFunctions.glCInt(sPhases).ToString(),0,(Sys.Data.PublicEnums.wfEnumDataSources.dbTDDatabase));
+					lPhaseValue = DataMethods.glGetDBValue(oClientInfo,"PhaseValue","tdSalesOpportunitySalesPhases","PhaseID="+DataTypeFunctions.glCInt(sPhases).ToString(),0,(Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 					sRet = DataTools.gsClauseAnd(sRet,"tdSalesOpportunitySalesPhases.PhaseValue>="+lPhaseValue);
 				}
 				else sRet = DataTools.gsClauseAnd(sRet,"tdSalesOpportunities.SalesPhaseID="+DataTypeFunctions.glCInt(sPhases).ToString());

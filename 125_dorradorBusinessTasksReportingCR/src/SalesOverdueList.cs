@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 + "SC.ContactDesc, T.TourDesc, VI.IntervalDesc, SC.ContactDate, V.NextVisitDate";
             string sClause = this.msGetClause(oClientInfo, sParams);
             string gsGetXmlText = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder");
-            return dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSelectionOnly), sFields, sTables, sClause, sGroups, gsGetXmlText, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.aclORREMOTE);
+            return dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSelectionOnly), sFields, sTables, sClause, sGroups, gsGetXmlText, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptFooter(
@@ -105,7 +105,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 + " INNER Join tdSalesOrders SO ON T.TourID = SO.TourID ON A.AddressID = SO.AddressID";
             string str3 = this.msGetClause(oClientInfo, sParams);
             string str4 = " SC.ContactID ";
-            int num = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, str1, str2, str3, str4, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.aclORREMOTE).RecordCount;
+            int num = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, str1, str2, str3, str4, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData).RecordCount;
             if (num > 0)
                 return checked((num - 1) / pageSize + 1);
             return 0;

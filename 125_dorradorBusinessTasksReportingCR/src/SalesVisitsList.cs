@@ -58,7 +58,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string str3 = " tdSalesContacts AS SC LEFT JOIN tdSalesContactResults AS SCR ON SCR.ResultID = SC.ContactResult  INNER Join tdVisits V ON SC.ContactID = V.SalesContactID" + " LEFT OUTER JOIN tdSalesContactTopics SCTO ON SC.ContactTopic = SCTO.TopicID" + " LEFT OUTER JOIN tdAddresses A" + " RIGHT OUTER JOIN tdRepresentatives R ON A.AddressID = R.AddressID ON SC.RepresentativeID = R.RepresentativeID" + " LEFT OUTER JOIN tdSalesContactTypes SCTY ON SC.ContactType = SCTY.TypeID" + " LEFT JOIN tdAddresses adr ON adr.AddressID=sc.AddressID" + " LEFT JOIN tdContacts c ON c.ContactID=sc.ContactPartner " + this.sAttrTables;
             string sClause = this.msGetClause(oClientInfo, sParams, "");
             string gsGetXmlText = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
-            return dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Convert.ToInt32(str1), str2, str3, sClause, "", gsGetXmlText, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.aclORREMOTE);
+            return dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Convert.ToInt32(str1), str2, str3, sClause, "", gsGetXmlText, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptFooter(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         {
             string sClause = this.msGetClause(oClientInfo, sParams, "");
             string str = " tdSalesContacts AS SC LEFT JOIN tdSalesContactResults SCR ON SCR.ResultID = SC.ContactResult  INNER Join tdVisits V ON SC.ContactID = V.SalesContactID" + " LEFT OUTER JOIN tdSalesContactTopics SCTO ON SC.ContactTopic = SCTO.TopicID" + " LEFT OUTER JOIN tdAddresses A" + " RIGHT OUTER JOIN tdRepresentatives R ON A.AddressID = R.AddressID ON SC.RepresentativeID = R.RepresentativeID" + " LEFT OUTER JOIN tdSalesContactTypes SCTY ON SC.ContactType = SCTY.TypeID" + " LEFT JOIN tdAddresses adr ON adr.AddressID=sc.AddressID " + this.sAttrTables;
-            int glDbCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, str, sClause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.aclORREMOTE);
+            int glDbCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, str, sClause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (glDbCount <= 0)
                 return 0;
             int pageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSelectionOnly);

@@ -358,7 +358,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                     sClause = sClause.gsClauseAnd("c.RepresentativeGroup=" + sGrp.gs2Sql());
                 else
                 {
-                    string groupTree = DataMethods.gsGetDBValue(oClientInfo, "RepresentativeGroupTree", "tdRepresentativeGroups", "RepresentativeGroupName=" + sGrp.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceReadOnly);
+                    string groupTree = DataMethods.gsGetDBValue(oClientInfo, "RepresentativeGroupTree", "tdRepresentativeGroups", "RepresentativeGroupName=" + sGrp.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (groupTree.bIsNotNullOrEmpty())
                         sClause = sClause.gsClauseAnd("c.RepresentativeGroup IN (SELECT RepresentativeGroupName FROM tdRepresentativeGroups WHERE RepresentativeGroupTree LIKE " + (groupTree + "%").gs2Sql() + ")");
                     else
@@ -443,12 +443,12 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         private bool mbQuantity(ClientInfo oClientInfo)
         {
-            return DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceReadOnly) != 0;
+            return DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
         }
 
         private int mnQuantityStyle(ClientInfo oClientInfo)
         {
-            if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceReadOnly) == 0)
+            if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == 0)
                 return (int)wfIRptInterface.PublicEnums.wfEnumFormatStyle.wsStrikeout;
             else
                 return 0;

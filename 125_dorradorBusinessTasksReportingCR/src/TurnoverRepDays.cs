@@ -226,13 +226,13 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 // the page, which carries totals across pages.
                 if (lCurrentPeriod == 0)
                 {
-                    vntValue = DataMethods.gvntGetDBValue(oClientInfo, "SUM(" + sTurnover + ")" + sCurrencyMultiplier, "tdStatSalesDetail", msGetClauseInit(oClientInfo, sParams, rsBook.get_Fields("SalesDate").dtValue, true), 0, Data.PublicEnums.wfEnumDataSources.wfDataSourceMaster);
+                    vntValue = DataMethods.gvntGetDBValue(oClientInfo, "SUM(" + sTurnover + ")" + sCurrencyMultiplier, "tdStatSalesDetail", msGetClauseInit(oClientInfo, sParams, rsBook.get_Fields("SalesDate").dtValue, true), 0, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (DataTypeFunctions.IsDBNull(vntValue))
                         cSalesDataEndPeriod = 0;
                     else
                         cSalesDataEndPeriod = Convert.ToDecimal(vntValue);
 
-                    vntValue = DataMethods.gvntGetDBValue(oClientInfo, "SUM(" + sTurnover + ")" + sCurrencyMultiplier, "tdStatSalesDetail", msGetClauseInit(oClientInfo, sParams, rsBook.get_Fields("SalesDate").dtValue, false), 0, Data.PublicEnums.wfEnumDataSources.wfDataSourceMaster);
+                    vntValue = DataMethods.gvntGetDBValue(oClientInfo, "SUM(" + sTurnover + ")" + sCurrencyMultiplier, "tdStatSalesDetail", msGetClauseInit(oClientInfo, sParams, rsBook.get_Fields("SalesDate").dtValue, false), 0, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (DataTypeFunctions.IsDBNull(vntValue))
                         cSalesDataEndYear = 0;
                     else
@@ -297,7 +297,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             int lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeRegular);
             // Counts distinct dates, because the body returns one row per date (per date and
             // period when comparing).
-            int lCount = DataMethods.glGetDBCount(oClientInfo, "tdStatSalesDetail", sClause, "DISTINCT(SalesDate)", Data.PublicEnums.wfEnumDataSources.wfDataSourceMaster);
+            int lCount = DataMethods.glGetDBCount(oClientInfo, "tdStatSalesDetail", sClause, "DISTINCT(SalesDate)", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lCount > 0)
                 return ((lCount - 1) / lPageSize) + 1;

@@ -280,7 +280,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 		int lPageSize=Settings.glGetPageSize(oClientInfo,MainEnums.wfEnumPageSize.wfpsViewData);
 		// Pages are counted over tdPeriods with the same clause as the body, so the count equals
 		// the number of body rows.
-		int lCount=DataMethods.glGetDBCount(oClientInfo,"tdPeriods",msGetPeriodClause(oClientInfo,sParams,false,false),"*",DataEnums.wfEnumDataSources.wfsACTIVE);
+		int lCount=DataMethods.glGetDBCount(oClientInfo,"tdPeriods",msGetPeriodClause(oClientInfo,sParams,false,false),"*",DataEnums.wfEnumDataSources.wfDataSourceData);
 			
 			if (lCount>0)
 				return ((lCount-1)/lPageSize)+1;
@@ -348,7 +348,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 					sRetVal=" AND tdSub.RepresentativeGroup="+sRepresentativeGroup.gs2Sql();
 				else
 				{
-					sRepresentativeGroupTree=DataMethods.gsGetDBValue(oClientInfo,"RepresentativeGroupTree","tdRepresentativeGroups","RepresentativeGroupName="+sRepresentativeGroup.gs2Sql(),"",DataEnums.wfEnumDataSources.wfsACTIVE);
+					sRepresentativeGroupTree=DataMethods.gsGetDBValue(oClientInfo,"RepresentativeGroupTree","tdRepresentativeGroups","RepresentativeGroupName="+sRepresentativeGroup.gs2Sql(),"",DataEnums.wfEnumDataSources.wfDataSourceData);
 					if (sRepresentativeGroupTree.bIsNotNullOrEmpty())
 						sRetVal=" AND tdSub.RepresentativeGroup IN (SELECT RepresentativeGroupName FROM tdRepresentativeGroups WHERE RepresentativeGroupTree LIKE "+(sRepresentativeGroupTree+"%").gs2Sql()+")";
 					else sRetVal=" AND tdSub.RepresentativeGroup="+sRepresentativeGroup.gs2Sql();
@@ -408,7 +408,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 		private bool mbQuantity(ClientInfo oClientInfo)
 		{
-			if (DataMethods.glGetDBValue(oClientInfo,"PropertyValue","tdGeneralProperties","PropertyName='SingleQuantities'",0,DataEnums.wfEnumDataSources.wfsACTIVE)!=0) //Все таки используем количество
+			if (DataMethods.glGetDBValue(oClientInfo,"PropertyValue","tdGeneralProperties","PropertyName='SingleQuantities'",0,DataEnums.wfEnumDataSources.wfDataSourceData)!=0) //Все таки используем количество
 				return true;
 			return false;
 		}
@@ -416,7 +416,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 		private int mnQuantityStyle(ClientInfo oClientInfo)
 		{
 			// Style 8 is used for the quantity columns whenever SingleQuantities is 0.
-			if (DataMethods.glGetDBValue(oClientInfo,"PropertyValue","tdGeneralProperties","PropertyName='SingleQuantities'",0,DataEnums.wfEnumDataSources.wfsACTIVE)==0) //SingleQuantity=0 - статистику по артикульному количеству не вести, скрываем колонку
+			if (DataMethods.glGetDBValue(oClientInfo,"PropertyValue","tdGeneralProperties","PropertyName='SingleQuantities'",0,DataEnums.wfEnumDataSources.wfDataSourceData)==0) //SingleQuantity=0 - статистику по артикульному количеству не вести, скрываем колонку
 				return 8;
 			return 0;
 		}

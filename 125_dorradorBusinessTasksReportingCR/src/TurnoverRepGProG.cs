@@ -222,14 +222,14 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         {
             return Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", 
                                                                                              "PropertyName='SingleQuantities'", 0, 
-                                                                                             Sys.Data.PublicEnums.wfEnumDataSources.wfDS_ERP_DB) != 0;
+                                                                                             Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
         }
         
         private int mnQuantityStyle(ClientInfo oClientInfo)
         {
             if (Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", 
                                                                                              "PropertyName='SingleQuantities'", 0, 
-                                                                                             Sys.Data.PublicEnums.wfEnumDataSources.wfDS_ERP_DB) == 0)
+                                                                                             Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == 0)
                 return 8;
             else
                 return 0;

@@ -17,7 +17,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             if (sTemp.bIsNotNullOrEmpty())
             {
                 int lCaseState = DataTypeFunctions.glCInt(sTemp);
-                sTemp = DataMethods.gsGetDBValue(oClientInfo, "CaseStateDesc", "tdSupportCaseStates", "CaseStateID=" + lCaseState, "", Sys.Data.PublicEnums.wfEnumDataSources.DS_DFLT);
+                sTemp = DataMethods.gsGetDBValue(oClientInfo, "CaseStateDesc", "tdSupportCaseStates", "CaseStateID=" + lCaseState, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 functionReturnValue = Dictionary.gsTranslate(oClientInfo, "Statusübersicht nach Bearbeiter für Status $1");
                 functionReturnValue = StringFunctions.Replace(functionReturnValue, "$1", sTemp, true);
             }
@@ -37,7 +37,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             oRptHeader.gAddItem("*", "Bearbeiter");
 
             FastRecordset rsTemp;
-            rsTemp = DataMethods.gfrsGetFastRecordset(oClientInfo, "PriorityDesc", "tdSupportCasePriorities", "", "", "PriorityDesc", Sys.Data.PublicEnums.wfEnumDataSources.DS_DFLT);
+            rsTemp = DataMethods.gfrsGetFastRecordset(oClientInfo, "PriorityDesc", "tdSupportCasePriorities", "", "", "PriorityDesc", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsTemp.EOF)
             {
                 oRptHeader.gAddItem("70", rsTemp[0].sValue, wfIRptInterface.PublicEnums.wfEnumAligns.araCenter);
@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             if (sTemp.bIsNotNullOrEmpty())
                 sTemp = " AND " + sTemp;
             sSql = "SELECT HandlingUser, ";
-            FastRecordset rsPriority = DataMethods.gfrsGetFastRecordset(oClientInfo, "PriorityID", "tdSupportCasePriorities", "", "", "PriorityDesc", Sys.Data.PublicEnums.wfEnumDataSources.DS_DFLT);
+            FastRecordset rsPriority = DataMethods.gfrsGetFastRecordset(oClientInfo, "PriorityID", "tdSupportCasePriorities", "", "", "PriorityDesc", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsPriority.EOF)
             {
                 sSql += "(SELECT COUNT(*) FROM tdSupportCases sc2 " +
@@ -96,19 +96,19 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Summe"), wfIRptInterface.PublicEnums.wfEnumAligns.afAlignLeft);
 
             FastRecordset rsTemp;
-            rsTemp = DataMethods.gfrsGetFastRecordset(oClientInfo, "PriorityID", "tdSupportCasePriorities", "", "", "PriorityDesc", Sys.Data.PublicEnums.wfEnumDataSources.DS_DFLT);
+            rsTemp = DataMethods.gfrsGetFastRecordset(oClientInfo, "PriorityID", "tdSupportCasePriorities", "", "", "PriorityDesc", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsTemp.EOF)
             {
                 sTemp = "";
                 sTemp = DataTools.gsClauseAnd(sTemp, "CaseState=" + DataTypeFunctions.glCInt(sCaseState), sCaseState.bIsNotNullOrEmpty());
                 sTemp = DataTools.gsClauseAnd(sTemp, "CasePriority=" + rsTemp[0].lValue);
-                oRptFooter.gAddItem(Convert.ToString(DataMethods.glGetDBCount(oClientInfo, "tdSupportCases", sTemp, "*", Sys.Data.PublicEnums.wfEnumDataSources.DS_DFLT)), wfIRptInterface.PublicEnums.wfEnumAligns.araCenter);
+                oRptFooter.gAddItem(Convert.ToString(DataMethods.glGetDBCount(oClientInfo, "tdSupportCases", sTemp, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)), wfIRptInterface.PublicEnums.wfEnumAligns.araCenter);
                 rsTemp.MoveNext();
             }
             rsTemp.Close();
             sTemp = "";
             sTemp = DataTools.gsClauseAnd(sTemp, "CaseState=" + DataTypeFunctions.glCInt(sCaseState), sCaseState.bIsNotNullOrEmpty());
-            oRptFooter.gAddItem(Convert.ToString(DataMethods.glGetDBCount(oClientInfo, "tdSupportCases", sTemp, "*", Sys.Data.PublicEnums.wfEnumDataSources.DS_DFLT)), wfIRptInterface.PublicEnums.wfEnumAligns.araCenter);
+            oRptFooter.gAddItem(Convert.ToString(DataMethods.glGetDBCount(oClientInfo, "tdSupportCases", sTemp, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)), wfIRptInterface.PublicEnums.wfEnumAligns.araCenter);
             return oRptFooter;
         }
 
@@ -121,7 +121,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
         {
             int lCount, lPageSize;
             string sClause = msGetClause(oClientInfo, sParams, "");
-            Recordset rsTemp = DataMethods.grsGetDBRecordset(oClientInfo, "DISTINCT HandlingUser", "tdSupportCases", sClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.DS_DFLT);
+            Recordset rsTemp = DataMethods.grsGetDBRecordset(oClientInfo, "DISTINCT HandlingUser", "tdSupportCases", sClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             lCount = rsTemp.RecordCount;
             rsTemp.Close();
             if (lCount <= 0)

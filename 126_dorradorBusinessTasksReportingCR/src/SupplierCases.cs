@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             string sTemp = XmlFunctions.gsGetXMLText(sParams, "txtCaseState");
             if (sTemp.bIsNotNullOrEmpty())
             {
-                sTemp = DataMethods.gsGetDBValue(oClientInfo, "CaseStateDesc", "tdSupportCaseStates", "CaseStateID=" + DataTypeFunctions.glCInt(sTemp), "", Sys.Data.PublicEnums.wfEnumDataSources.DS_DFLT);
+                sTemp = DataMethods.gsGetDBValue(oClientInfo, "CaseStateDesc", "tdSupportCaseStates", "CaseStateID=" + DataTypeFunctions.glCInt(sTemp), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 functionReturnValue = Dictionary.gsTranslate(oClientInfo, "Supportfälle nach Lieferanten (Status $1)");
                 functionReturnValue = StringFunctions.Replace(functionReturnValue, "$1", sTemp, true);
             }
@@ -84,7 +84,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             rsResult = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSql);
             while (!rsResult.EOF)
             {
-                rsResult.get_Item("Priority").Value = Dictionary.gsTranslate(oClientInfo, DataMethods.gsGetDBValue(oClientInfo, "PriorityDesc", "tdSupportCasePriorities", "PriorityID=" + rsResult.get_Fields("hiddenCasePriority").lValue, "", Sys.Data.PublicEnums.wfEnumDataSources.DS_DFLT));
+                rsResult.get_Item("Priority").Value = Dictionary.gsTranslate(oClientInfo, DataMethods.gsGetDBValue(oClientInfo, "PriorityDesc", "tdSupportCasePriorities", "PriorityID=" + rsResult.get_Fields("hiddenCasePriority").lValue, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 
                 string sTemp = "";
                 if (!DataTypeFunctions.IsDBNull(rsResult.get_Fields("hiddenCategory1").Value))
@@ -146,7 +146,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
 
             sClause = msGetClause(oClientInfo, sParams);
             sTable = "tdSupportCases sc LEFT JOIN tdAddresses a ON sc.AddressID=a.AddressID LEFT JOIN tdSuppliers s ON sc.SupplierID=s.SupplierID";
-            lCount = DataMethods.glGetDBCount(oClientInfo, sTable, sClause, "*", Sys.Data.PublicEnums.wfEnumDataSources.DS_DFLT);
+            lCount = DataMethods.glGetDBCount(oClientInfo, sTable, sClause, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lCount <= 0)
                 return 0;
             else

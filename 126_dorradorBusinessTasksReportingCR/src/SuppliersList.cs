@@ -41,7 +41,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             Sys.Data.FastRecordset oDataRecordset;
             // Priorities are read ordered by PriorityDesc, the same order grsGetRptBody uses, so
             // each header column lines up with its count column.
-            oDataRecordset = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "PriorityDesc", "tdSupportCasePriorities", string.Empty, string.Empty, "PriorityDesc", Sys.Data.PublicEnums.wfEnumDataSources.wfDBTrx);
+            oDataRecordset = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "PriorityDesc", "tdSupportCasePriorities", string.Empty, string.Empty, "PriorityDesc", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oDataRecordset.EOF)
             {
                 oRptHeader.gAddItem("70", oDataRecordset[0].sValue, PublicEnums.wfEnumAligns.wfAlignRight);
@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             if (sTmp.bIsNotNullOrEmpty()) sTmp = " AND " + sTmp;
             sRecordsetString = "SELECT sc.SupplierID AS EntitySuppliers, MIN(SupplierNumber), MIN(a.Matchcode), ";
             Sys.Data.FastRecordset oPriDataRecordset;
-            oPriDataRecordset = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "PriorityID", "tdSupportCasePriorities", string.Empty, string.Empty, "PriorityDesc", Sys.Data.PublicEnums.wfEnumDataSources.wfDBTrx);
+            oPriDataRecordset = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "PriorityID", "tdSupportCasePriorities", string.Empty, string.Empty, "PriorityDesc", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oPriDataRecordset.EOF)
             {
                 // Each priority adds one correlated subquery; the column alias is numbered by

@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
                     "   LEFT JOIN tdProductVariants pvm ON bprv.VariantID=pvm.VariantID \n";
             sFields = "bpr.ProductionDate, pm.ProductNumber, pm.Matchcode, pvm.VariantDesc,  bpr.Quantity, bpr.Unit, bprv.Quantity AS VQuantity, bpo.MemoText, bpo.BPOrderNumber, pm.Name1, pm.Name2 ";
 
-            oRS = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, "bpr.ResultID=" + lResultID.ToString(), "", "", wfEnumDataSources.wfDataSourceLocal);
+            oRS = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, "bpr.ResultID=" + lResultID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
             while (!oRS.EOF)
             {
                 // Lot number, product and memo come from the first row only, because every row
@@ -155,7 +155,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             sClause = oParams.get_sProp("Clause", "");
             sOrder = oParams.get_sProp("Order", "");
 
-            oRetVal = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, wfEnumDataSources.wfDataSourceLocal);
+            oRetVal = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, wfEnumDataSources.wfDataSourceData);
 
             oParams.set_Prop("rs", oRetVal);
             SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBodyRS", sReport, "", oParams);
@@ -208,7 +208,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
         {
             int lCount, lPageSize;
             string sTables = msGetTables(oClientInfo, sParams);
-            lCount = DataMethods.glGetDBCount(oClientInfo, sTables, msGetClause(oClientInfo, sParams), "*", wfEnumDataSources.wfDataSourceLocal);
+            lCount = DataMethods.glGetDBCount(oClientInfo, sTables, msGetClause(oClientInfo, sParams), "*", wfEnumDataSources.wfDataSourceData);
             if (lCount > 0)
             {
                 lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeDefault); ;

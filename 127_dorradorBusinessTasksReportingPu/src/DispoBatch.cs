@@ -29,14 +29,14 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 			if (sBatchID.bIsNotNullOrEmpty())
 			{
 				// The batch ID is forced to an integer before it goes into the condition.
-				sRetVal = DataMethods.gsGetDBValue(oClientInfo, "BatchDesc", "tdPurchaseProposalBatches", "BatchID=" + DataTypeFunctions.glCInt(sBatchID), "", Sys.Data.PublicEnums.wfEnumDataSources.edsIPlan);
+				sRetVal = DataMethods.gsGetDBValue(oClientInfo, "BatchDesc", "tdPurchaseProposalBatches", "BatchID=" + DataTypeFunctions.glCInt(sBatchID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				// The placeholder marker separates the batch description from the user name and
 				// creation date that follow.
 				sRetVal += "$entityPurchaseProposalBatches$";
 				// The batch record stores the user's initials in UserName, which are resolved to
 				// the full user name through tsUsers.
-				sRetVal += (" " + DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", "UserInitials=" + DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdPurchaseProposalBatches", "BatchID=" + DataTypeFunctions.glCInt(sBatchID), "", Sys.Data.PublicEnums.wfEnumDataSources.edsIPlan).gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.edsUserInput));
-				sRetVal += (" " + DataMethods.gsGetDBValue(oClientInfo, "CreationDate", "tdPurchaseProposalBatches", "BatchID=" + DataTypeFunctions.glCInt(sBatchID), "", Sys.Data.PublicEnums.wfEnumDataSources.edsIPlan));
+				sRetVal += (" " + DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", "UserInitials=" + DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdPurchaseProposalBatches", "BatchID=" + DataTypeFunctions.glCInt(sBatchID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData).gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
+				sRetVal += (" " + DataMethods.gsGetDBValue(oClientInfo, "CreationDate", "tdPurchaseProposalBatches", "BatchID=" + DataTypeFunctions.glCInt(sBatchID), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 				return sRetVal;
 			}
 			else
@@ -149,7 +149,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 										  " INNER JOIN tdPurchaseOrderPos p ON o.OrderID=p.OrderID " +
 										  " INNER JOIN tdPurchaseOrderTypes t ON o.OrderType=t.OrderType ",
 										  "p.ProductID="+oRetRst.get_Item("EntityProducts").lValue+" AND t.WarehouseStock=1",
-										  "", "BookingDate DESC", Sys.Data.PublicEnums.wfEnumDataSources.edsIPlan);
+										  "", "BookingDate DESC", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (!oTmpRst.EOF){
 						if (DataTypeFunctions.gbDate(oTmpRst.get_Item("BookingDate").dtValue)) {
 							//lieferdatum nehmen...
@@ -177,7 +177,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 														  "tdPurchaseProposalVariants pp " + 
 														  "   INNER JOIN tdProductVariants pv on pp.VariantID=pv.VariantID", 
 														  "pp.ProposalID = " + oRetRst.get_Item("hiddenProposalID").lValue, 
-														  "", "", Sys.Data.PublicEnums.wfEnumDataSources.edsIPlan);
+														  "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					while (!oTmpRst.EOF) {
 						// Variant descriptions are added to the item text as separate HTML lines,
 						// so the report renderer must accept markup in this column.
@@ -217,7 +217,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 			// The count joins only batches, proposals and products, without suppliers or
 			// addresses. This matches the body query only because those joins are LEFT joins and
 			// msGetClause uses no supplier or address columns.
-			lRecords = DataMethods.glGetDBCount(oClientInfo, sTable, msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.edsIPlan);
+			lRecords = DataMethods.glGetDBCount(oClientInfo, sTable, msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lRecords > 0)
 			{
 				lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.psReport);
@@ -272,7 +272,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 					// ProductGroupTree is a path prefix, so LIKE with a trailing % matches the
 					// group and all its subgroups. If no tree value exists, only the exact group
 					// is used.
-					sGroupCaption = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProdGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.edsIPlan);
+					sGroupCaption = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProdGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					//gibt es den zweig? ansonsten nur die artikelgruppe sonst untergeordnete auch
 					if (sGroupCaption.bIsNotNullOrEmpty())
 					{

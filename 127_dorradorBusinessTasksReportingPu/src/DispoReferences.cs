@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
                 sRetVal += "$entityPurchaseProposalBatches$";
                 // The batch stores user initials in UserName, so the display name is looked up in
                 // tsUsers by those initials.
-                sRetVal = sRetVal + " " + DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", "UserInitials=" + DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdPurchaseProposalBatches", "BatchID=" + lBatch, "").gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.rsUNDEF);
+                sRetVal = sRetVal + " " + DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", "UserInitials=" + DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdPurchaseProposalBatches", "BatchID=" + lBatch, "").gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sRetVal = sRetVal + " " + DataMethods.gsGetDBValue(oClientInfo, "CreationDate", "tdPurchaseProposalBatches", "BatchID=" + lBatch, "");
             }
             return sRetVal;

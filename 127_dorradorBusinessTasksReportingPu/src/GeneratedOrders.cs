@@ -33,7 +33,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             {
                 sRetVal = DataMethods.gsGetDBValue(oClientInfo, "CreationDate", "tdPurchaseProposalOrders", "OrderID=" + lBatch, "");
 
-                sRetVal = sRetVal + " " + DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", "UserInitials=" + DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdPurchaseProposalOrders", "OrderID=" + lBatch, "").gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.rsUNDEF);
+                sRetVal = sRetVal + " " + DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", "UserInitials=" + DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdPurchaseProposalOrders", "OrderID=" + lBatch, "").gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // Supplier and document details are added only in the positions view, where each
                 // group is one order.

@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 
             // Products are ordered by number, then ID and variant, so that paging stays stable
             // when product numbers repeat.
-            oRetVal = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, sOrder, "P.ProductNumber,P.ProductID, pv.VariantID", wfEnumDataSources.wfDataSourceLocal);
+            oRetVal = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, sOrder, "P.ProductNumber,P.ProductID, pv.VariantID", wfEnumDataSources.wfDataSourceData);
 
             while (!oRetVal.EOF)
             {
@@ -144,7 +144,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 
             string sClause = msGetClause(oClientInfo, sParams);
 
-            lCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", wfEnumDataSources.wfDataSourceLocal);
+            lCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", wfEnumDataSources.wfDataSourceData);
             if (lCount > 0)
             {
                 lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeDefault);

@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
             sOrder = msSafeOrder(XmlFunctions.gsGetXMLText(sParams, "cboOrder", "so.BookingDate"), "so.BookingDate");
 
             // Recordset liefern
-            rsBody = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, sTables, sWhere, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.enumData);
+            rsBody = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, sTables, sWhere, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return rsBody;
         }
 
@@ -117,7 +117,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
             lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.enumPageSizeScreen);
 
             lCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, msTables(oClientInfo, sParams),
-                        msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.enumData);
+                        msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lCount > 0) return (((lCount - 1) / lPageSize) + 1); else return 0;
         }
@@ -205,7 +205,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
                 else
                 {
                     string sParentNode;
-                    sParentNode = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sValues.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.enumData);
+                    sParentNode = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sValues.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sParentNode.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause, "c.SupplierGroup IN (SELECT SupplierGroupName FROM tdSupplierGroups WHERE SupplierGroupTree LIKE " + (sParentNode+"%").gs2Sql() + ")");
                     else
@@ -223,7 +223,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
                 else
                 {
                     string sParentNode;
-                    sParentNode = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sValues.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.enumData);
+                    sParentNode = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sValues.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sParentNode.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause, "p.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sParentNode+"%").gs2Sql() + ")");
                     else

@@ -168,7 +168,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
 					"   INNER JOIN tdSuppliers AS c ON h.SupplierID = c.SupplierID " +
 					"   INNER JOIN tdAddresses AS a ON c.AddressID = a.AddressID " +
 					"   INNER JOIN tdPurchaseOrderTypes AS t ON h.OrderType = t.OrderType",
-                        msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.enumData);
+                        msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lCount > 0) return (((lCount - 1) / lPageSize) + 1); else return 0;
         }
@@ -236,7 +236,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
                 else
                 {
                     string sParentNode;
-                    sParentNode = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sValues.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.enumData);
+                    sParentNode = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sValues.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sParentNode.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause, "c.SupplierGroup IN (SELECT SupplierGroupName FROM tdSupplierGroups WHERE SupplierGroupTree LIKE " + (sParentNode+"%").gs2Sql() + ")");
                     else

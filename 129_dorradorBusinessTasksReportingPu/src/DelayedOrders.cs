@@ -463,7 +463,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                     sClause = Data.DataTools.gsClauseAnd(sClause, "tdPurchaseOrders.SupplierGroup=" + sGroup.gs2Sql());
                 else
                 {
-                    sTemp = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sGroup.gs2Sql(), "", Data.PublicEnums.wfEnumDataSources.wfDBDirect);
+                    sTemp = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sGroup.gs2Sql(), "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sTemp.bIsNotNullOrEmpty())
                         sClause = Data.DataTools.gsClauseAnd(sClause, "tdPurchaseOrders.SupplierGroup IN (SELECT SupplierGroupName FROM tdSupplierGroups WHERE SupplierGroupTree LIKE " + (sTemp + "%").gs2Sql() + ")");
                     else
@@ -481,7 +481,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 else
                 {
                     // Same subgroup rule as for suppliers, applied to product groups.
-                    sTemp = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sGroup.gs2Sql(), "", Data.PublicEnums.wfEnumDataSources.wfDBDirect);
+                    sTemp = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sGroup.gs2Sql(), "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sTemp.bIsNotNullOrEmpty())
                         sClause = Data.DataTools.gsClauseAnd(sClause, "tdPurchaseOrderPos.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sTemp + "%").gs2Sql() + ")");
                     else

@@ -28,7 +28,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             if (XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions").bIsNullOrEmpty())
             {
                 int lDivNr = oClientInfo.oClientProperties.lDivisionNr;
-                string sDivDesc = DataMethods.gsGetDBValue(oClientInfo, "DivisionDesc", "tdDivisions", "DivisionID=" + lDivNr.ToString(), "", wfEnumDataSources.wfDS_Direct);
+                string sDivDesc = DataMethods.gsGetDBValue(oClientInfo, "DivisionDesc", "tdDivisions", "DivisionID=" + lDivNr.ToString(), "", wfEnumDataSources.wfDataSourceData);
                 sRet = sRet + " - " + Dictionary.gsTranslate(oClientInfo, "Betriebsstätte") + " " + sDivDesc;
             }
             return sRet;

@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
             string sTables = msGetTables(oClientInfo, sParams);
             string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
-            oRs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lLinesOnPage, sSelect, sTables, msGetClause(oClientInfo, sParams), "", sOrder, wfEnumDataSources.wfDS_Direct);
+            oRs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lLinesOnPage, sSelect, sTables, msGetClause(oClientInfo, sParams), "", sOrder, wfEnumDataSources.wfDataSourceData);
 
             {
                 string sRepl = XmlFunctions.gsGetXMLText(sParams, "Report");
@@ -102,7 +102,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
             int lLinesOnPage = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReport);
-            int lCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", wfEnumDataSources.wfDS_Direct);
+            int lCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", wfEnumDataSources.wfDataSourceData);
             if (lCount > 0)
                 return (lCount - 1) / lLinesOnPage + 1; // round up!
             else

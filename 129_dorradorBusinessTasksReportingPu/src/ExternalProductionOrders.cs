@@ -84,11 +84,11 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 				{
 					// WE 
                     int lWEOrderID = 0;
-                    lWEOrderID = DataMethods.glGetDBValue(oClientInfo,"OrderID","tdPurchaseOrders", "OrderType=3 AND OrderID IN (SELECT DISTINCT OrderID FROM tdPurchaseOrderPos WHERE ReferencePosID IN (SELECT OrderPosID FROM tdPurchaseOrderPos AS sop WHERE OrderID=" + rs["EntityPurchaseOrders"].lValue + "))",0,PublicEnums.wfEnumDataSources.MainDatabase);
+                    lWEOrderID = DataMethods.glGetDBValue(oClientInfo,"OrderID","tdPurchaseOrders", "OrderType=3 AND OrderID IN (SELECT DISTINCT OrderID FROM tdPurchaseOrderPos WHERE ReferencePosID IN (SELECT OrderPosID FROM tdPurchaseOrderPos AS sop WHERE OrderID=" + rs["EntityPurchaseOrders"].lValue + "))",0,PublicEnums.wfEnumDataSources.wfDataSourceData);
 										
                     if (lWEOrderID > 0)
                     {
-						rs["WEOrderNumber"].Value = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdPurchaseOrders", "OrderID=" + lWEOrderID, "", PublicEnums.wfEnumDataSources.MainDatabase);
+						rs["WEOrderNumber"].Value = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdPurchaseOrders", "OrderID=" + lWEOrderID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 						rs["Entity_hiddenEntityType"].Value = lWEOrderID;
                     }
 				}

@@ -17,8 +17,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
             // If the order is not found both lookups fall back to an empty string, leaving only
             // the separator in the caption.
-            string sOrder = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdExternalProductionOrders", "OrderID=" + lOrderID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.Online) + ", " +
-                            Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "OrderDesc", "tdExternalProductionOrders", "OrderID=" + lOrderID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.Online);
+            string sOrder = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdExternalProductionOrders", "OrderID=" + lOrderID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) + ", " +
+                            Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "OrderDesc", "tdExternalProductionOrders", "OrderID=" + lOrderID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             sReturn = Sys.Tools.StringFunctions.Replace(sReturn, "$1", sOrder, true);
 
             return sReturn;
@@ -109,7 +109,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             sOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
 
             // get records
-            var oReturn = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, sTables, msGetClause(oClientInfo, sParams), sOrderBy, sOrder, Sys.Data.PublicEnums.wfEnumDataSources.Online);
+            var oReturn = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, sTables, msGetClause(oClientInfo, sParams), sOrderBy, sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
             // bei jedem Datensatz überprüfen ob variant gesetzt, wenn ja die beschreibung entsprechend anpassen
@@ -179,7 +179,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             var oRecords = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "tdStockJournalMain.ProductID",
                                               msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams),
                                               sSelect, "",
-                                              Sys.Data.PublicEnums.wfEnumDataSources.Online);
+                                              Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             lCount = oRecords.RecordCount;
 

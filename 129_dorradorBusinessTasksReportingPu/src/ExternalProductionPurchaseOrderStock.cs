@@ -135,7 +135,7 @@ $FieldWarehouseOut$,tdStockJournalWarehouse.VariantID as HIDDENVariantID, '' as 
             // Sortierung - END
 
 
-            oRs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize,  sFields, sTables, sClause, strGroupFields, strSortFields, Sys.Data.PublicEnums.wfEnumDataSources.DataView);
+            oRs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize,  sFields, sTables, sClause, strGroupFields, strSortFields, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oRs.EOF)
             {
                 if (oRs.get_Item("HIDDENVariantID").lValue > 0)
@@ -207,7 +207,7 @@ $FieldWarehouseOut$,tdStockJournalWarehouse.VariantID as HIDDENVariantID, '' as 
 
             FastRecordset fRecordset;
             int RecordCount;
-            fRecordset = DataMethods.gfrsGetFastRecordset(oClientInfo, "tdStockJournalMain.ProductID", sTables, sClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.DataView);
+            fRecordset = DataMethods.gfrsGetFastRecordset(oClientInfo, "tdStockJournalMain.ProductID", sTables, sClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             RecordCount = fRecordset.RecordCount;
             if (RecordCount > 0)
             {

@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             else
             {
                 Division = oClientInfo.oClientProperties.lDivisionNr;
-                sDivisionDesc = DataMethods.gsGetDBValue(oClientInfo, "DivisionDesc", "tdDivisions", "DivisionID=" + Division.ToString(), "", wfEnumDataSources.wfTableData);
+                sDivisionDesc = DataMethods.gsGetDBValue(oClientInfo, "DivisionDesc", "tdDivisions", "DivisionID=" + Division.ToString(), "", wfEnumDataSources.wfDataSourceData);
                 sCaption = sCaption + " - " + Dictionary.gsTranslate(oClientInfo, "Betriebsstätte") + " " + sDivisionDesc;
             }
 

@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             sRet = sRet + Dictionary.gsTranslate(oClientInfo, "Nummernkreis") + " " + sNumberRange + "<br>";
             // Only number ranges flagged IncludeDivision limit the report to the branch of the
             // current client; otherwise no branch line is shown.
-            bool IncludeDivision = DataMethods.gbGetDBValue(oClientInfo, "IncludeDivision", "tdOrderNumberRanges", "OrderType=0 AND NumberRange=" + DataTools.gsStr2Sql(sNumberRange), false, Sys.Data.PublicEnums.wfEnumDataSources.wfWrk);
+            bool IncludeDivision = DataMethods.gbGetDBValue(oClientInfo, "IncludeDivision", "tdOrderNumberRanges", "OrderType=0 AND NumberRange=" + DataTools.gsStr2Sql(sNumberRange), false, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!IncludeDivision)
             {
                 lDivisionNr = 0;
@@ -43,7 +43,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             else
             {
                 lDivisionNr = oClientInfo.oClientProperties.lDivisionNr;
-                sDivisionDesc = DataMethods.gsGetDBValue(oClientInfo, "DivisionDesc", "tdDivisions", "DivisionID=" + lDivisionNr.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfWrk);
+                sDivisionDesc = DataMethods.gsGetDBValue(oClientInfo, "DivisionDesc", "tdDivisions", "DivisionID=" + lDivisionNr.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sRet = sRet + Dictionary.gsTranslate(oClientInfo, "Betriebsstätte") + " " + sDivisionDesc + "<br>";
             }
             sRet = sRet + Dictionary.gsTranslate(oClientInfo, "Infodruck");
@@ -352,7 +352,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             sNumberRange = XmlFunctions.gsGetXMLText(sParams, "cboNumberRange", "");
             // This lookup must agree with the same one in gsGetRptCaption, so the caption names a
             // branch only when the rows are actually filtered by it.
-            IncludeDivision = DataMethods.gbGetDBValue(oClientInfo, "IncludeDivision", "tdOrderNumberRanges", "OrderType=0 AND NumberRange=" + DataTools.gsStr2Sql(sNumberRange), false, Sys.Data.PublicEnums.wfEnumDataSources.wfWrk);
+            IncludeDivision = DataMethods.gbGetDBValue(oClientInfo, "IncludeDivision", "tdOrderNumberRanges", "OrderType=0 AND NumberRange=" + DataTools.gsStr2Sql(sNumberRange), false, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (IncludeDivision)
             {
                 sWhere = DataTools.gsClauseAnd(sWhere, "tdPurchaseOrders.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());

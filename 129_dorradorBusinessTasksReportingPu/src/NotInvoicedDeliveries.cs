@@ -262,7 +262,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 				Order += ", pop.PosIndex";
 			
 			// Recordset holen:
- 			oRst = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, GetTablesofD, sRptClause, sGroups, Order, Sys.Data.PublicEnums.wfEnumDataSources.wfDSEntProperties);
+ 			oRst = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, GetTablesofD, sRptClause, sGroups, Order, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// alle Wkz IN Mandantenwährung umrechnen:
 			while (!oRst.EOF)
@@ -378,7 +378,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 				sRptClauseCopy = " po.CurrUnit, po.CurrRate, po.BookingDate, po.OrderID";
 			else
 				sRptClauseCopy = " po.OrderSumGross, po.TaxSum, po.CurrUnit, po.CurrRate, po.BookingDate, po.OrderID";
-			oRstTotal = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sSql, sGroups, sRptClause, sRptClauseCopy, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDSEntProperties);
+			oRstTotal = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sSql, sGroups, sRptClause, sRptClauseCopy, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			string sCurrUnit2 = "";
 			decimal dblOrderSumCurr_Total2 = 0, dblOrderSumBasis2_Total2 = 0;
@@ -637,7 +637,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 					// bessere Variante über die SubGruppen:
 					sSubGroupTree = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree",
 							"tdSupplierGroups", "SupplierGroupName=" + sSupplierGroup.gs2Sql(), "",
-							Sys.Data.PublicEnums.wfEnumDataSources.wfDSEntProperties);
+							Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (sSubGroupTree.bIsNotNullOrEmpty())
 						sRptClause = Sys.Data.DataTools.gsClauseAnd(sRptClause,
 									"po.SupplierGroup IN (SELECT SupplierGroupName" +
@@ -669,7 +669,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 						// bessere Variante über die SubGruppen:
 						sSubGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree",
 								"tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "",
-								Sys.Data.PublicEnums.wfEnumDataSources.wfDSEntProperties);
+								Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						if (sSubGroupTree.bIsNotNullOrEmpty())
 							sRptClause = Sys.Data.DataTools.gsClauseAnd(sRptClause,
 										"pop.ProductGroup IN (SELECT ProductGroupName" +
@@ -695,7 +695,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 					{
 						sSubCatTree = DataMethods.gsGetDBValue(oClientInfo, "CatalogTree",
 								"tdProductCatalogs", "CatalogID=" + lCatalog, "",
-								Sys.Data.PublicEnums.wfEnumDataSources.wfDSEntProperties);
+								Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 						// --- mit Unterkatalogen, Filter auf Artikel/Katalog-Verknüpfung,
 						// wenn es sich beim Wunschknoten um einen Blattknoten handelt/handeln kann ---

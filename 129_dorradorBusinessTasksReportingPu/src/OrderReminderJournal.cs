@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             // The product flag is only set here, so the page count must run before the header,
             // body and info calls, or they fall back to the document layout.
             this.mbWithProducts = XmlFunctions.gsGetXMLText(sParams, "chkWithProducts", "") == "-1";
-            num = DataMethods.glGetDBCount(oClientInfo, this.msGetTables(), this.msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfAppDataSource);
+            num = DataMethods.glGetDBCount(oClientInfo, this.msGetTables(), this.msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfListBodyPageSize);
             // Ceiling division, e.g. 45 rows at page size 20 gives (44 / 20) + 1 = 3 pages; a
             // count of 0 still yields 1 page.
@@ -81,7 +81,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 str = " PO.OrderID As EntityPurchaseOrders, PO.OrderNumber, PO.Bookingdate, S.SupplierID AS EntitySuppliers, S.SupplierNumber, A.Matchcode, PO.DeliveryDate";
             }
             clause = this.msGetTables();
-            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, glGetPageSize, str, clause, clauseFields, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfAppDataSource);
+            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, glGetPageSize, str, clause, clauseFields, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return recordset;
         }
 
@@ -101,7 +101,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             }
             // The group value is converted to an integer before it goes into the clause, so text
             // in it does not reach the SQL.
-            recordset = DataMethods.grsGetDBRecordset(oClientInfo, "PO.OrderNumber, PO.BookingDate, S.SupplierNumber, A.Matchcode", this.msGetTables(), "PO.OrderID=" + DataTypeFunctions.glCInt(str2).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfAppDataSource);
+            recordset = DataMethods.grsGetDBRecordset(oClientInfo, "PO.OrderNumber, PO.BookingDate, S.SupplierNumber, A.Matchcode", this.msGetTables(), "PO.OrderID=" + DataTypeFunctions.glCInt(str2).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (recordset.EOF)
             {
                 return "";

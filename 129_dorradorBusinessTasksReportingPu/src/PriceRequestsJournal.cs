@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             }
             clauseFields = this.msGetClause(oClientInfo, sParams);
             int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfListBodyPageSize);
-            num = DataMethods.glGetDBCount(oClientInfo, tables, clauseFields, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfAppDataSource);
+            num = DataMethods.glGetDBCount(oClientInfo, tables, clauseFields, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Page count uses the configured page size while the body always fetches 15 rows, so
             // the two agree only when the setting is 15.
             return (((num - 1) / glGetPageSize) + 1);
@@ -106,7 +106,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 clauseFields = "PO.BookingDate, PO.OrderID AS EntityPurchaseOrders, PO.OrderNumber, PO.SupplierID AS EntitySuppliers, PO.SupplierNumber, A.Matchcode";
             }
             clause = this.msGetClause(oClientInfo, sParams);
-            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, 15, clauseFields, str, clause, "", sortOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfAppDataSource);
+            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, 15, clauseFields, str, clause, "", sortOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return recordset;
         }
 
@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                     Recordset recordset;
                     string tables = "tdPurchaseOrders PO  INNER JOIN tdSuppliers S ON S.SupplierID= PO.SupplierID  INNER JOIN tdAddresses A ON A.AddressID=S.AddressID";
                     str2 = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
-                    recordset = DataMethods.grsGetDBRecordset(oClientInfo, "PO.BookingDate, PO.OrderNumber, S.SupplierNumber, A.Matchcode", tables, "PO.OrderID=" + DataTypeFunctions.glCInt(str2).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfAppDataSource);
+                    recordset = DataMethods.grsGetDBRecordset(oClientInfo, "PO.BookingDate, PO.OrderNumber, S.SupplierNumber, A.Matchcode", tables, "PO.OrderID=" + DataTypeFunctions.glCInt(str2).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // The fields are read by position, so the select list above must keep this
                     // order.
                     str = "$EntityPurchaseOrders$" + recordset[0].sValue + " " + recordset[1].sValue + " - " + recordset[2].sValue + " " + recordset[3].sValue;

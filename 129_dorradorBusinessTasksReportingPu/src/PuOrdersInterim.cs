@@ -90,7 +90,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                                                        sSQL,
                                                        "",
                                                        msSafeOrderBy(XmlFunctions.gsGetXMLText(sParams, "cboOrder")),
-                                                       Sys.Data.PublicEnums.wfEnumDataSources.DataSourceData);
+                                                       Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // A page of -1 requests the full result. That set is copied before the user names are
             // overwritten in place.
@@ -163,7 +163,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                                                     "TransferAccounting=0",
                                                     "",
                                                     "",
-                                                    Sys.Data.PublicEnums.wfEnumDataSources.DataSourceData);
+                                                    Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
             // Builds a comma list of state IDs, e.g. "3,5,7". The list stays empty when no state

@@ -120,7 +120,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             }
 
             // Abfrage an DB senden.
-            rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, mlPageSize, sFields, sFrom, sSQL, "", sOrderBy, Sys.Data.PublicEnums.wfEnumDataSources.DataSourceData);
+            rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, mlPageSize, sFields, sFrom, sSQL, "", sOrderBy, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return rsBody;
         }

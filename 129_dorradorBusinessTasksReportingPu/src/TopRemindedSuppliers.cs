@@ -23,7 +23,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                                                     "tdPurchaseOrders PO", 
                                                     msGetClause(oClientInfo, sParams), 
                                                     "distinct PO.SupplierID",
-                                                    Sys.Data.PublicEnums.wfEnumDataSources.DataSourceData);
+                                                    Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Wieviele Datensätze sollen gleichzeitig aufbereitet werden?
             int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeReport);
@@ -96,7 +96,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                                                    sSQL,
                                                    "S.SupplierID",
                                                    "COUNT(PO.OrderID) desc",            // ORDERBY
-                                                   Sys.Data.PublicEnums.wfEnumDataSources.DataSourceData);
+                                                   Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return rs;
         }

@@ -224,9 +224,9 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
                     // fiscal year, up to that date, so a date filter that begins mid-period still
                     // shows the correct cumulative values.
                     cSumPeriod = DataMethods.gcGetDBValue(oClientInfo, "SUM(" + sValues + ")" + sMultiplier, "tdStatPurchaseDetail", msGetClauseInit(oClientInfo, sParams, functionReturnValue.get_Fields("PurchaseDate").dtValue, true), 
-																0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceSQL);
+																0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     cSumYear = DataMethods.gcGetDBValue(oClientInfo, "SUM(" + sValues + ")" + sMultiplier, "tdStatPurchaseDetail", msGetClauseInit(oClientInfo, sParams, functionReturnValue.get_Fields("PurchaseDate").dtValue, false), 
-																0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceSQL);
+																0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     lLastPeriod = lPeriod;
                     // Period numbers carry the fiscal year in the thousands, so integer division
                     // by 1000 gives the year, e.g. 5003 / 1000 = 5 and 5012 / 1000 = 5.
@@ -289,7 +289,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
             lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeRptDetail);
             lPageCount = DataMethods.glGetDBCount(oClientInfo, "tdStatPurchaseDetail", msGetClause(oClientInfo, sParams), 
-																	"DISTINCT(PurchaseDate)", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceSQL);
+																	"DISTINCT(PurchaseDate)", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lPageCount > 0)
                 return ((lPageCount - 1) / lPageSize) + 1;
             else

@@ -258,7 +258,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			int lRecCount;
 
 			lPageSize = glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfReportBodySize);
-			lRecCount = glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDBMaster);
+			lRecCount = glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lRecCount > 0) {
 				// This is ceiling division, for example 25 periods with a page size of 10 gives 3
 				// pages. With no periods it returns 0.

@@ -265,7 +265,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat {
             else {
                string sActTree;
                sActTree = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups",
-                                                    "SupplierGroupName=" + sTmp.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfActualData);
+                                                    "SupplierGroupName=" + sTmp.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (sActTree.bIsNotNullOrEmpty())
                   sClause = sClause.gsClauseAnd("p.SupplierGroupName IN (SELECT SupplierGroupName FROM tdSupplierGroups WHERE SupplierGroupTree LIKE " + (sActTree + "%").gs2Sql() + ")");
                else
@@ -327,14 +327,14 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat {
       }
 
       private bool mbQuantity(ClientInfo oClientInfo) {
-         if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfActualData) != 0)
+         if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) != 0)
             return true;
          else
             return false;
       }
 
       private int mnQuantityStyle(ClientInfo oClientInfo) {
-         if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfActualData) == 0)
+         if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == 0)
             return 8;
          else
             return 0;

@@ -328,7 +328,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 				else
 				{
 					sTree = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups",
-								"SupplierGroupName=" + Extensions.gs2Sql(sTemp), "", wfEnumDataSources.eDatabaseOnly);
+								"SupplierGroupName=" + Extensions.gs2Sql(sTemp), "", wfEnumDataSources.wfDataSourceData);
 					if (Extensions.bIsNotNullOrEmpty(sTree))
 						sClause = DataTools.gsClauseAnd(sClause, "c.SupplierGroup IN (SELECT SupplierGroupName FROM tdSupplierGroups WHERE SupplierGroupTree LIKE " + Extensions.gs2Sql(sTree + "%") + ")");
 					else
@@ -414,13 +414,13 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
 		private bool mbQuantity(ClientInfo oClientInfo)
 		{
-			return DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, wfEnumDataSources.eDatabaseOnly) != 0;
+			return DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, wfEnumDataSources.wfDataSourceData) != 0;
 		}
 
 
 		private int mnQuantityStyle(ClientInfo oClientInfo)
 		{
-			if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, wfEnumDataSources.eDatabaseOnly) == 0)
+			if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, wfEnumDataSources.wfDataSourceData) == 0)
 				return (int)wfEnumAlignmentStyles.eplDecimalPlaces;
 			else
 				return 0;

@@ -208,7 +208,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
             // detail mode for state "0" adds CreateReminder, a column that table lacks; that
             // filter is only applied when details are on.
             if (XmlFunctions.gsGetXMLText(sParams, "chkDetails", "").bIsNullOrEmpty())
-                iEntries = DataMethods.glGetDBCount(oClientInfo, "tdReminderBatches", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfConDataSourceServer);
+                iEntries = DataMethods.glGetDBCount(oClientInfo, "tdReminderBatches", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             else
             {
                 // In detail mode the count joins the same table as the body, so that it counts

@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
                 // "".
                 Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "c.CustomerNumber, a.Matchcode",
                         msGetTables(oClientInfo, sParams), "r.ReminderID=" + DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue")), "", "",
-                        Sys.Data.PublicEnums.wfEnumDataSources.wfConDataSourceServer);
+                        Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!rs.EOF)
                     sCaption = rs.Fields["CustomerNumber"].sValue + ", " + rs.Fields["Matchcode"].sValue;
                 return sCaption;
@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
             // with several reminders can interleave groups.
             rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, iPageRows, sFields,
                     msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "",
-                    "c.CustomerNumber,o.DueDate,o.OpenItemNr,r.ReminderID", Sys.Data.PublicEnums.wfEnumDataSources.wfConDataSourceServer);
+                    "c.CustomerNumber,o.DueDate,o.OpenItemNr,r.ReminderID", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Only the rows of the current page are rewritten; the loop leaves the recordset at
             // EOF when it is returned.
             while (!rs.EOF)
@@ -137,7 +137,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
             // vntGroupValue is the RptGroupValue of the group, that is, the ReminderID.
             sClause = sClause.gsClauseAnd("r.ReminderID=" + DataTypeFunctions.glCInt(vntGroupValue));
             decimal cSum = DataMethods.gcGetDBValue(oClientInfo, sFields, sTables, sClause, 0,
-                    Sys.Data.PublicEnums.wfEnumDataSources.wfConDataSourceServer);
+                    Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfConAlignRight);
             oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfConAlignRight);

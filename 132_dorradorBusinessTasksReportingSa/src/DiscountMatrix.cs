@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			// into the SQL text, so only an integer reaches the query.
 			int lMainMatrixID = DataTypeFunctions.glCInt(Xml.XmlFunctions.gsGetXMLText(sParams, "cboMainMatrixID"));
 			bool bTranslateDesc = DataTypeFunctions.gbCBool(Xml.XmlFunctions.gsGetXMLText(sParams, "chkTranslateDesc"));
-			string sDescription = Data.DataMethods.gsGetDBValue(oClientInfo, "MainMatrixDesc", "tdDiscountMatrixMain", "MainMatrixID=" + lMainMatrixID.ToString(), "", Data.PublicEnums.wfEnumDataSources.Database);
+			string sDescription = Data.DataMethods.gsGetDBValue(oClientInfo, "MainMatrixDesc", "tdDiscountMatrixMain", "MainMatrixID=" + lMainMatrixID.ToString(), "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			if(bTranslateDesc)
 				sDescription = Main.Dictionary.gsTranslateUserLanguageCache(oClientInfo, sDescription, oClientInfo.oClientProperties.sCurrentLanguage);

@@ -60,9 +60,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
       {
         lPriceListID = Convert.ToInt32(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));
         rs = DataMethods.grsGetDBRecordset(oClientInfo, "PriceListDesc,PriceListType,ValidFrom,ValidTo",
-          "tdPriceLists", "PriceListID=" + lPriceListID.ToString(), "", "", wfEnumDataSources.wfDBaseRead);
+          "tdPriceLists", "PriceListID=" + lPriceListID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
         sPriceListDesc = DataMethods.gsGetDBValue(oClientInfo, "PriceListDesc", "tdPriceLists",
-          "PriceListID=" + lPriceListID.ToString(), "", wfEnumDataSources.wfDBaseRead);
+          "PriceListID=" + lPriceListID.ToString(), "", wfEnumDataSources.wfDataSourceData);
 
         sInfoText = Dictionary.gsTranslateUserLanguage(oClientInfo, "Preisliste: $1", sLanguage);
         sInfoText = StringFunctions.Replace(sInfoText, "$1", rs.Fields["PriceListDesc"].sValue,true);
@@ -387,7 +387,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
       string sTables;
       sClause=msGetClause(oClientInfo, sParams);
       sTables=msGetTables(oClientInfo, sParams);
-      lRowCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", wfEnumDataSources.wfDBaseRead);
+      lRowCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", wfEnumDataSources.wfDataSourceData);
       if (lRowCount > 0)
       {
         return (lRowCount-1)/lPageSize +1;
@@ -487,7 +487,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
           sClause = DataTools.gsClauseAnd(sClause, "p.ProductGroup=" + cboProductGroup.gs2Sql());
         else
         {
-          string cProductGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + cboProductGroup.gs2Sql(), "", wfEnumDataSources.wfDBaseRead);
+          string cProductGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + cboProductGroup.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
           if (System.String.IsNullOrEmpty(cProductGroupTree) == false)
             sClause = DataTools.gsClauseAnd(sClause, "p.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (cProductGroupTree+"%").gs2Sql()+ ")");
           else
@@ -506,7 +506,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
         else
         {
           string sCatalogTree;
-          sCatalogTree = DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" + lProductCatalogID.ToString(), "", wfEnumDataSources.wfDBaseRead);
+          sCatalogTree = DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" + lProductCatalogID.ToString(), "", wfEnumDataSources.wfDataSourceData);
           if (string.IsNullOrEmpty(sCatalogTree))
           {
             sClause = sClause.gsClauseAnd("p.ProductID IN (SELECT ProductID FROM tdProductCatalogProducts WHERE CatalogID= " + lProductCatalogID.ToString() + ")");

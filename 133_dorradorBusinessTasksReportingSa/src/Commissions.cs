@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
                   sReturn = "$PageBreak$";
 
                lValue = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));
-               rstData = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "RepresentativeNumber,Matchcode", "tdRepresentatives INNER JOIN tdAddresses ON tdRepresentatives.AddressID = tdAddresses.AddressID", "RepresentativeID=" + lValue.ToString(), "" , "", Sys.Data.PublicEnums.wfEnumDataSources._wfDatasourceDirect);
+               rstData = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "RepresentativeNumber,Matchcode", "tdRepresentatives INNER JOIN tdAddresses ON tdRepresentatives.AddressID = tdAddresses.AddressID", "RepresentativeID=" + lValue.ToString(), "" , "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                if(!rstData.EOF)
                   return sReturn + "$EntityRepresentatives$" + rstData.get_Fields("RepresentativeNumber").sValue + "; " + rstData.get_Fields("Matchcode").sValue;
             }
@@ -499,7 +499,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
                }
                else
                {
-                  string sTree = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "RepresentativeGroupTree", "tdRepresentativeGroups", "RepresentativeGroupName=" + Sys.Data.Extensions.gs2Sql(sWert), "", Sys.Data.PublicEnums.wfEnumDataSources._wfDatasourceDirect);
+                  string sTree = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "RepresentativeGroupTree", "tdRepresentativeGroups", "RepresentativeGroupName=" + Sys.Data.Extensions.gs2Sql(sWert), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if(Sys.Data.Extensions.bIsNotNullOrEmpty(sTree))
                      sClause = Sys.Data.DataTools.gsClauseAnd(sClause, "tdRepresentatives.RepresentativeGroup IN (SELECT RepresentativeGroupName FROM tdRepresentativeGroups WHERE RepresentativeGroupTree LIKE " + Sys.Data.Extensions.gs2Sql(sTree + "%") + ")");
                   else

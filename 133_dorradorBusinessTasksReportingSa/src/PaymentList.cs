@@ -329,7 +329,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
             String sClause = msGetClause(oClientInfo, sParams);
 
             // Count
-            lCount = DataMethods.glGetDBCount(oClientInfo, "tdCommissionPaymentBatches cpb INNER JOIN tdCommissionPayments cp ON cpb.BatchID = cp.BatchID INNER JOIN tdSalesOrderPosCommissions sopc INNER JOIN tdSalesOrderPos sop ON sopc.OrderPosID = sop.OrderPosID INNER JOIN tdSalesOrders so ON sopc.OrderID = so.OrderID ON cp.CommissionID = sopc.CommissionID INNER JOIN tdRepresentatives r ON sopc.Representative = r.RepresentativeID", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDirect);
+            lCount = DataMethods.glGetDBCount(oClientInfo, "tdCommissionPaymentBatches cpb INNER JOIN tdCommissionPayments cp ON cpb.BatchID = cp.BatchID INNER JOIN tdSalesOrderPosCommissions sopc INNER JOIN tdSalesOrderPos sop ON sopc.OrderPosID = sop.OrderPosID INNER JOIN tdSalesOrders so ON sopc.OrderID = so.OrderID ON cp.CommissionID = sopc.CommissionID INNER JOIN tdRepresentatives r ON sopc.Representative = r.RepresentativeID", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Pagesize
             if (lCount > 0)

@@ -28,7 +28,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 				// query text.
 				int lContractID = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
 				Sys.Data.Recordset oContractRS = Sys.Data.DataMethods.grsGetDBRecordset
-				(oClientInfo, "soc.ContractNumber, soc.ContractDesc, c.CustomerNumber", "tdSalesOrderContracts soc INNER JOIN tdCustomers c ON soc.CustomerID=c.CustomerID ", "ContractID=" + lContractID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDSSalesOrdersGrid);
+				(oClientInfo, "soc.ContractNumber, soc.ContractDesc, c.CustomerNumber", "tdSalesOrderContracts soc INNER JOIN tdCustomers c ON soc.CustomerID=c.CustomerID ", "ContractID=" + lContractID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				// When the contract is not found the info line holds only the placeholder token
 				// without details.
 				if (!oContractRS.EOF) {
@@ -102,7 +102,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			Sys.Data.Recordset oRS = Sys.Data.DataMethods.grsGetDBRecordsetPage
 			(
 				oClientInfo, lPage, lPageSize, msGetFields(oClientInfo, sParams), msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams),
-				msGetGroup(oClientInfo, sParams), msGetOrder(oClientInfo, sParams), Sys.Data.PublicEnums.wfEnumDataSources.wfDSSalesOrdersGrid
+				msGetGroup(oClientInfo, sParams), msGetOrder(oClientInfo, sParams), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData
 			);
 
 			while (!oRS.EOF)
@@ -162,7 +162,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			Sys.Data.FastRecordset oFRS = Sys.Data.DataMethods.gfrsGetFastRecordset
 			(
 					oClientInfo, msGetFields(oClientInfo, sParams), msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams),
-					msGetGroup(oClientInfo, sParams), msGetOrder(oClientInfo, sParams), Sys.Data.PublicEnums.wfEnumDataSources.wfDSSalesOrdersGrid
+					msGetGroup(oClientInfo, sParams), msGetOrder(oClientInfo, sParams), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData
 			);
 			if (!oFRS.EOF) lRecords = oFRS.RecordCount;
 			// An empty result reports zero pages rather than one empty page, and the division
@@ -323,7 +323,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 				oClientInfo, "pos.Name1, pos.Quantity, pos.Unit, p.ProductNumber, pos.OrderPosCombID, pos.CombinationsMark",
 				"tdSalesOrderPosCombinations pos INNER JOIN tdProducts p ON pos.ProductID=p.ProductID", 
 				"pos.OrderPosID=" + lOrderPosID + " AND pos.ParentID=" + lParentID,
-				"", "PosIndex", Sys.Data.PublicEnums.wfEnumDataSources.wfDSSalesOrdersGrid
+				"", "PosIndex", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData
 			);
 			while (!oCombRS.EOF)
 			{

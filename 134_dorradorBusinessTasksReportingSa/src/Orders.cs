@@ -345,7 +345,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			rs = DataMethods.grsGetDBRecordset(oClientInfo, "pos.Name1, pos.Quantity, pos.Unit, p.ProductNumber, pos.OrderPosCombID, pos.CombinationsMark",
 															"tdSalesOrderPosCombinations pos INNER JOIN tdProducts p ON pos.ProductID=p.ProductID",
 															"pos.OrderPosID=" + lOrderPosID + " AND pos.ParentID=" + lParentID,
-															"", "PosIndex",dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceAccess);
+															"", "PosIndex",dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			while (!rs.EOF)
 			{				

@@ -267,7 +267,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                 // Summary counts distinct batches, matching one row per batch in the grouped body
                 // query.
                 lCount = DataMethods.glGetDBCount(oClientInfo, "tdSalesOrderContractBatches INNER JOIN tdSalesOrderContractResults ON tdSalesOrderContractBatches.ContractBatchID = tdSalesOrderContractResults.ContractBatchID ",
-                    msGetClause(oClientInfo, sParams), "Distinct tdSalesOrderContractBatches.ContractBatchID", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.RPT_SOURCE_LITE_HIGH);
+                    msGetClause(oClientInfo, sParams), "Distinct tdSalesOrderContractBatches.ContractBatchID", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             else
             {

@@ -109,7 +109,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
             lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.RPT_PAGE_SIZE_LITE_HIGH);
             // Counts rows of the report position table alone, using the same filter as the body.
             int lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdSalesOrderContractsAdminReportPos",
-                    msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.RPT_SOURCE_LITE_HIGH);
+                    msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lCount > 0)
                 return (lCount - 1) / lPageSize + 1;

@@ -165,7 +165,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
             sTables = oEventArgs.get_sProp("Tables", "");
             sClause = oEventArgs.get_sProp("Clause", "");
             sOrder = oEventArgs.get_sProp("Order", "");
-            oRs = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfCurrentReadOnly);
+            oRs = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Jetzt bei Bedarf die Varianten Zeilenweise holen und einfügen
             if(bCallVariants | bCallMainVariants) {
                 while(!oRs.EOF) {

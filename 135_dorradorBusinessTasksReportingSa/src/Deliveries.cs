@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
           sClause = sClause.gsClauseAnd("p.ProductGroup=" + sValue.gsStr2Sql());
         } else {
           sSql = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", 
-            "ProductGroupName=" + sValue.gsStr2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfRuntime);
+            "ProductGroupName=" + sValue.gsStr2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
           // A group with a tree path matches itself and every descendant through a prefix LIKE.
           // For example, a path "A1" with "%" appended also matches "A1B2". Without a path, the
           // filter falls back to an exact group match.
@@ -137,7 +137,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
         if (XmlFunctions.gsGetXMLText(sParams, "chkSubGroups", "").bIsNullOrEmpty()) {
           sClause = sClause.gsClauseAnd("so.CustomerGroup=" + sValue.gsStr2Sql());
         } else {
-          sSql = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sValue.gsStr2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfRuntime);
+          sSql = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sValue.gsStr2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
           if (sSql.bIsNotNullOrEmpty()) {
             sClause = sClause.gsClauseAnd("so.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (sSql + "%").gsStr2Sql() + ")");
           } else {

@@ -234,7 +234,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
                     " LEFT JOIN tdManufacturers m ON p.ManufacturerID = m.ManufacturerID" +
                     " LEFT JOIN tdProjects AS pr ON pr.ProjectID=h.ProjectID" +
                     " LEFT JOIN tdSalesOrders so ON h.OrderID = so.OrderID",
-                    msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DS_STANDARD);
+                    msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lItemCount > 0) return (lItemCount - 1) / lPageSize + 1;
             else return 0;
         }
@@ -277,7 +277,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
                 else
                 {
                     sGroupTree = gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups",
-                        "ProductGroupName=" + DataTools.gsStr2Sql(sGroup), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DS_STANDARD);
+                        "ProductGroupName=" + DataTools.gsStr2Sql(sGroup), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sGroupTree.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause,
                             "p.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + DataTools.gsStr2Sql(sGroupTree + "%") + ")");
@@ -296,7 +296,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
                 else
                 {
                     sGroupTree = gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups",
-                        "CustomerGroupName=" + DataTools.gsStr2Sql(sGroup), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DS_STANDARD);
+                        "CustomerGroupName=" + DataTools.gsStr2Sql(sGroup), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sGroupTree.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause,
                             "c.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + DataTools.gsStr2Sql(sGroupTree + "%") + ")");
@@ -314,7 +314,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
                 else
                 {
                     sGroupTree = gsGetDBValue(oClientInfo, "ProjectGroupTree", "tdProjectGroups",
-                        "ProjectGroupName=" + DataTools.gsStr2Sql(sGroup), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DS_STANDARD);
+                        "ProjectGroupName=" + DataTools.gsStr2Sql(sGroup), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sGroupTree.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause,
                             "pr.ProjectGroup IN (SELECT ProjectGroupName FROM tdProjectGroups WHERE ProjectGroupTree LIKE " + DataTools.gsStr2Sql(sGroupTree + "%") + ")");

@@ -131,7 +131,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 			sClause = po.get_sProp("Clause");
 			sOrder = po.get_sProp("Order");
 
-			oRecordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.ConsumerClient);
+			oRecordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			return oRecordset;
 
 		}
@@ -149,7 +149,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 			lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.Report);
 			sClause = msGetClause(oClientInfo, sParams);
 
-			lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, " tdStatSalesOrderHistory AS h    INNER JOIN tdStatSalesOrderPosHistory AS hp ON h.OrderID = hp.OrderID   INNER JOIN tdCustomers AS c ON h.CustomerID = c.CustomerID   INNER JOIN tdAddresses AS a ON c.AddressID = a.AddressID   INNER JOIN tdSalesOrderTypes AS t ON h.OrderType = t.OrderType LEFT JOIN tdSalesOrders AS o ON h.OrderID = o.OrderID LEFT JOIN tdSalesOrderGroups sg ON sg.SalesOrderGroupName = o.SalesOrderGroup", sClause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.ConsumerClient);
+			lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, " tdStatSalesOrderHistory AS h    INNER JOIN tdStatSalesOrderPosHistory AS hp ON h.OrderID = hp.OrderID   INNER JOIN tdCustomers AS c ON h.CustomerID = c.CustomerID   INNER JOIN tdAddresses AS a ON c.AddressID = a.AddressID   INNER JOIN tdSalesOrderTypes AS t ON h.OrderType = t.OrderType LEFT JOIN tdSalesOrders AS o ON h.OrderID = o.OrderID LEFT JOIN tdSalesOrderGroups sg ON sg.SalesOrderGroupName = o.SalesOrderGroup", sClause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (lCount > 0){
 				lPageCount = (lCount - 1) / lPageSize + 1;
@@ -195,7 +195,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 				if (dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkSubGroups", "").bIsNullOrEmpty()){
 					sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "c.CustomerGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sCustomerGroup));
 				} else {
-					sParentGroupTree = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + dorrador.Sys.Data.Extensions.gs2Sql(sCustomerGroup), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.ConsumerClient);
+					sParentGroupTree = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + dorrador.Sys.Data.Extensions.gs2Sql(sCustomerGroup), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (sParentGroupTree.bIsNotNullOrEmpty()){
 						sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "c.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + dorrador.Sys.Data.Extensions.gs2Sql(sParentGroupTree + "%") + ")");
 					} else {

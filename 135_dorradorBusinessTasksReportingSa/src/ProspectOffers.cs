@@ -139,9 +139,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
                 // equals the sum of the printed lines. If a document has no lines, the default 0
                 // is used.
                 decimal OrderSum = DataMethods.gcGetDBValue(oClientInfo, "SUM(tdSalesOrderPos.PriceS+ISNULL(tdSalesOrderPos.DiscountS,0)) AS OrderSum", 
-                    "tdSalesOrderPos", "OrderID=" + DataTypeFunctions.glCInt(vntGroupValue).ToString() + " GROUP BY OrderID", 0, wfEnumDataSources.wfEnumDataSourceOnline);
+                    "tdSalesOrderPos", "OrderID=" + DataTypeFunctions.glCInt(vntGroupValue).ToString() + " GROUP BY OrderID", 0, wfEnumDataSources.wfDataSourceData);
                 string CurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdSalesOrders", 
-                    "OrderID=" + DataTypeFunctions.glCInt(vntGroupValue).ToString(), "EUR", wfEnumDataSources.wfEnumDataSourceOnline);
+                    "OrderID=" + DataTypeFunctions.glCInt(vntGroupValue).ToString(), "EUR", wfEnumDataSources.wfDataSourceData);
 
                 var oFooter = new clsRptFooter();
                 

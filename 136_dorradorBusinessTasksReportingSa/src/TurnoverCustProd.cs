@@ -176,7 +176,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             sTables = oEvParam.get_sProp("Tables", "");
             sClause = oEvParam.get_sProp("Clause", "");
 
-            rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.DATASOURCE_ROWSNAPSHOT);
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             oFooter = new clsRptFooter();
             oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_RIGHT, "");
@@ -241,7 +241,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             sClause = oEvParam.get_sProp("Clause", "");
             sField = oEvParam.get_sProp("Field", "");
 
-            lNumRecords = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, sField, Sys.Data.PublicEnums.wfEnumDataSources.DATASOURCE_ROWSNAPSHOT);
+            lNumRecords = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, sField, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lNumRecords > 0) return (lNumRecords - 1) / lPageSize + 1;
             else return 0;
         }
@@ -279,7 +279,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 else
                 {
                     string sParentTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups",
-                        "ProductGroupName=" + sProductGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.DATASOURCE_ROWSNAPSHOT);
+                        "ProductGroupName=" + sProductGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sParentTree.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause, "tdProducts.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sParentTree + "%").gs2Sql() + ")");
                     else
@@ -295,7 +295,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 else
                 {
                     string sParentTree = DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs",
-                       "CatalogID=" + lProductCatalog.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.DATASOURCE_ROWSNAPSHOT);
+                       "CatalogID=" + lProductCatalog.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sParentTree.bIsNullOrEmpty()) sClause = sClause.gsClauseAnd(" EXISTS(SELECT * FROM tdProductCatalogProducts pcp WHERE tdProducts.ProductID=pcp.ProductID AND pcp.CatalogID=" + lProductCatalog.ToString() + ")");
                     else sClause = sClause.gsClauseAnd(" EXISTS(SELECT * FROM tdProductCatalogProducts pcp "
                         + " INNER JOIN tdProductCatalogs pc ON pcp.CatalogID=pc.CatalogID "

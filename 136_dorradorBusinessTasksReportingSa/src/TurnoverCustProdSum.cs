@@ -445,7 +445,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 "tdStatSalesDetail " +
                 " LEFT JOIN tdProducts ON tdStatSalesDetail.ProductID=tdProducts.ProductID " +
                 " LEFT JOIN tdCustomers ON tdStatSalesDetail.CustomerID=tdCustomers.CustomerID ",
-                msGetClause(oClientInfo, sParams), "DISTINCT tdStatSalesDetail.ProductID", Data.PublicEnums.wfEnumDataSources.LocalDB);
+                msGetClause(oClientInfo, sParams), "DISTINCT tdStatSalesDetail.ProductID", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             //return
             if (lDataCount > 0)
@@ -490,7 +490,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 {
                     string sProductGroupTree =
                         Data.DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups",
-                        "ProductGroupName=" + sProductGroup.gs2Sql(), "", Data.PublicEnums.wfEnumDataSources.LocalDB);
+                        "ProductGroupName=" + sProductGroup.gs2Sql(), "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sProductGroupTree.bIsNotNullOrEmpty()) sClause = Data.DataTools.gsClauseAnd(sClause,
                         "tdProducts.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " +
                         (sProductGroupTree + "%").gs2Sql() + ")");
@@ -510,7 +510,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 {
                     string sCatalogTree =
                         Data.DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs",
-                        "CatalogID=" + lCatalogID, "", Data.PublicEnums.wfEnumDataSources.LocalDB);
+                        "CatalogID=" + lCatalogID, "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sCatalogTree.bIsNullOrEmpty()) sClause = Data.Extensions.gsClauseAnd(sClause, " EXISTS(SELECT * FROM tdProductCatalogProducts pcp WHERE tdProducts.ProductID=pcp.ProductID AND pcp.CatalogID=" + lCatalogID + ")");
                     else sClause = Data.Extensions.gsClauseAnd(sClause, " EXISTS(SELECT * FROM tdProductCatalogProducts pcp " +
                         " INNER JOIN tdProductCatalogs pc ON pcp.CatalogID=pc.CatalogID " +

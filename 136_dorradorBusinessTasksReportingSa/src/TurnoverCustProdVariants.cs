@@ -143,7 +143,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 {
                     string sProductGroupTree = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree",
                         "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "",
-                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfLocalDB);
+                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sProductGroupTree.bIsNotNullOrEmpty())
                         sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "p.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sProductGroupTree + "%").gs2Sql() + ")");
                     else

@@ -203,7 +203,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 }
             }
 
-            rsRptBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, sGroupBy, sOrder, wfEnumDataSources.wfcDSDorraDor);
+            rsRptBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, sGroupBy, sOrder, wfEnumDataSources.wfDataSourceData);
 
             while (!rsRptBody.EOF)
             {
@@ -233,7 +233,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfcPageSizeList);
 
             rsRptBody = DataMethods.grsGetDBRecordset(oClientInfo, "tdStatSalesDetail.CustomerID", msGetTables(oClientInfo,sParams ), msGetClause(oClientInfo, sParams), 
-                "tdStatSalesDetail.CustomerID, tdStatSalesDetail.ProductID", "", wfEnumDataSources.wfcDSDorraDor);
+                "tdStatSalesDetail.CustomerID, tdStatSalesDetail.ProductID", "", wfEnumDataSources.wfDataSourceData);
 
             // Anzahl der Sätze berechnen
             if (!rsRptBody.EOF)
@@ -268,7 +268,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 "CONVERT(Money,SUM(Revenue) " + sCurrentMultiplier + ") AS SumRevenue";
 
             rsSQL = DataMethods.grsGetDBRecordset(oClientInfo, sSelect, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), 
-                "", "", wfEnumDataSources.wfcDSDorraDor);
+                "", "", wfEnumDataSources.wfDataSourceData);
 
             if (rsSQL.EOF)
                 return null;
@@ -325,7 +325,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             sClause = msGetClause(oClientInfo, sParams);
             sClause = sClause.gsClauseAnd("tdStatSalesDetail.CustomerID=" + DataTypeFunctions.glCInt(vntGroupValue).ToString());
             rsSQL = DataMethods.grsGetDBRecordset(oClientInfo, sSelect, msGetTables(oClientInfo, sParams), sClause, 
-                "", "", wfEnumDataSources.wfcDSDorraDor);
+                "", "", wfEnumDataSources.wfDataSourceData);
            
             if (rsSQL.EOF)
                 return null;
@@ -425,7 +425,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 else
                 {
                     groupName = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups",
-                        "CustomerGroupName=" + sCustomerGroup.gs2Sql(), "", wfEnumDataSources.wfcDSDorraDor);
+                        "CustomerGroupName=" + sCustomerGroup.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
                     if (groupName.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause, "tdCustomers.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (groupName + "%").gs2Sql() + ")");
                     else
@@ -442,7 +442,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 else
                 {
                     groupName = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups",
-                        "ProductGroupName=" + sProdGroup.gs2Sql(), "", wfEnumDataSources.wfcDSDorraDor);
+                        "ProductGroupName=" + sProdGroup.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
                     if (groupName.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause, "tdProducts.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (groupName + "%").gs2Sql() + ")");
                     else
@@ -458,7 +458,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 else
                 {
                     strCatalogTree = DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs",
-                        "CatalogID=" + lProdCatalogID.ToString(), "", wfEnumDataSources.wfcDSDorraDor);
+                        "CatalogID=" + lProdCatalogID.ToString(), "", wfEnumDataSources.wfDataSourceData);
                     if (strCatalogTree.bIsNullOrEmpty())
                         sClause = sClause.gsClauseAnd(" EXISTS(SELECT * FROM tdProductCatalogProducts pcp WHERE tdProducts.ProductID=pcp.ProductID AND pcp.CatalogID=" + lProdCatalogID.ToString() + ")");
                     else

@@ -237,7 +237,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfcPageInternal);
 			// The row count uses the same period clause as the body, so the page count matches the
 			// rows returned.
-			int lRecCount = DataMethods.glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams, false, false), "*", wfEnumDataSources.wfcDataStd);
+			int lRecCount = DataMethods.glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams, false, false), "*", wfEnumDataSources.wfDataSourceData);
 			if (lRecCount > 0)
 			{
 				// Rounds up to whole pages: 25 periods with a page size of 10 give (24)/10+1 = 3
@@ -355,7 +355,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		}
 		private bool mbQuantity(ClientInfo oClientInfo)
 		{
-			if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, wfEnumDataSources.wfcDataStd) != 0)
+			if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, wfEnumDataSources.wfDataSourceData) != 0)
 				return true;
 			else return false;
 		}
@@ -363,7 +363,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		{
 			// Returns 8 when SingleQuantities is 0, and 0 otherwise. mbQuantity uses the same
 			// test.
-			if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, wfEnumDataSources.wfcDataStd) == 0)
+			if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, wfEnumDataSources.wfDataSourceData) == 0)
 				return 8;
 			else return 0;
 		}

@@ -421,14 +421,14 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
         private bool mbQuantity(ClientInfo oClientInfo)
         {
-            if (Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, Sys.Data.PublicEnums.wfEnumDataSources.Client) != 0)
+            if (Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) != 0)
                 return true;
             else
                 return false;
         }
         private int mnQuantityStyle(ClientInfo oClientInfo)
         {
-            if (Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, Sys.Data.PublicEnums.wfEnumDataSources.Client) == 0)
+            if (Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == 0)
                 return (int)PublicEnums.wfEnumStyles.Invisible;
             else
                 return (int)PublicEnums.wfEnumStyles.EntriesNegative;

@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			if (sProduct.bIsNullOrEmpty())
 				sCaption += " )";
 			else
-				sCaption = sCaption + ", " + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Basismengeneinheit ") + " " + dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts", "ProductID=" + sProduct.glCInt(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.enConnectionSource) + ")";
+				sCaption = sCaption + ", " + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Basismengeneinheit ") + " " + dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts", "ProductID=" + sProduct.glCInt(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) + ")";
 
 			return sCaption;
 		}
@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			// The group value is a SalesPeriod, so the info text names that period by its
 			// description from tdPeriods.
 			if (!string.IsNullOrEmpty(sRptGroupValue))
-				sReturnText = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Periode") + " " + dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PeriodDesc", "tdPeriods", "Period=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sRptGroupValue), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.enConnectionSource);
+				sReturnText = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Periode") + " " + dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PeriodDesc", "tdPeriods", "Period=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sRptGroupValue), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			return sReturnText;
 		}
 

@@ -10,7 +10,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			string sCurrRateInfo = null;
 			int lSelectedCatalog = dorrador.Sys.Tools.DataTypeFunctions.glCInt(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtProductCatalog", ""));
 			
-			sCaption = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CatalogDesc", "tdProductCatalogs", "CatalogID=" + lSelectedCatalog.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wcDataSourceDatabaseTables);
+			sCaption = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CatalogDesc", "tdProductCatalogs", "CatalogID=" + lSelectedCatalog.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			sCaption = dorrador.Sys.Tools.StringFunctions.Replace(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Umsätze Artikelkatalog $1 nach Kunden "), "$1", sCaption, true);
 			
 			//Fremdwährung
@@ -198,7 +198,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 				else
 				{
 					//Untereinge-Hierarchie beachten
-					sCatalogTree = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" + lCatalogID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wcDataSourceDatabaseTables);
+					sCatalogTree = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" + lCatalogID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					//Untereinge-Hierarchie beachten
 					if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sCatalogTree))
 					{
@@ -232,7 +232,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 				}
 				else
 				{
-					sCustGroupTree = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + dorrador.Sys.Data.Extensions.gs2Sql(sCustGroup), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wcDataSourceDatabaseTables);
+					sCustGroupTree = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + dorrador.Sys.Data.Extensions.gs2Sql(sCustGroup), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCustGroupTree))
 					{
 						sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "tdCustomers.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + dorrador.Sys.Data.Extensions.gs2Sql(sCustGroupTree + "%") + ")");
@@ -286,7 +286,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		private bool mbQuantity(dorrador.Sys.Data.ClientInfo oClientInfo)
 		{
 			bool functionReturnValue = false;
-			if (dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wcDataSourceDatabaseTables) != 0)
+			if (dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) != 0)
 			{
 				functionReturnValue = true;
 			}
@@ -300,7 +300,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		private int mnQuantityStyle(dorrador.Sys.Data.ClientInfo oClientInfo)
 		{
 			int functionReturnValue = 0;
-			if (dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wcDataSourceDatabaseTables) == 0)
+			if (dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == 0)
 			{
 				functionReturnValue = 8;
 			}

@@ -188,7 +188,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 				{
 					string sCustomerGroupTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups",
 																															 "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup),
-																															 "", PublicEnums.wfEnumDataSources.lCompseeDatabase);
+																															 "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (sCustomerGroupTree.bIsNotNullOrEmpty())
 						sClause = sClause.gsClauseAnd("v1.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups " +
 																					"WHERE CustomerGroupTree LIKE " + (sCustomerGroupTree + "%").gs2Sql() + ")");

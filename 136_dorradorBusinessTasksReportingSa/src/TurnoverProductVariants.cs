@@ -61,7 +61,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       string sInfoString = string.Empty;
       int lGroupID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
 
-      FastRecordset frsData = DataMethods.gfrsGetFastRecordset(oClientInfo, "ProductNumber,Matchcode", "tdProducts", "ProductID=" + lGroupID.ToString(), string.Empty, string.Empty, Sys.Data.PublicEnums.wfEnumDataSources.etdsDefault);
+      FastRecordset frsData = DataMethods.gfrsGetFastRecordset(oClientInfo, "ProductNumber,Matchcode", "tdProducts", "ProductID=" + lGroupID.ToString(), string.Empty, string.Empty, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
       if (!frsData.EOF)
         sInfoString = frsData[0].sValue + " $EntityProducts$, " + frsData[1].sValue;
       frsData.Close();
@@ -506,7 +506,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
           sClause1 = sColumnPrefix + "ProductGroup=" + sProductGroup.gs2Sql();
         else
         {
-          string sProductGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), string.Empty, Sys.Data.PublicEnums.wfEnumDataSources.etdsDefault);
+          string sProductGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), string.Empty, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
           if (sProductGroupTree.bIsNotNullOrEmpty())
             sClause1 = sColumnPrefix + "ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sProductGroupTree + "%").gs2Sql() + ")";
           else

@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                                                                 msGetClause(oClientInfo, sParams),
                                                                 msGetGroup(oClientInfo, sParams),
                                                                 msGetOrder(oClientInfo, sParams),
-                                                                PublicEnums.wfEnumDataSources.wfEnumLeadingReadReplica);
+                                                                PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // translate user id into user name
             if (lMode == 0)
@@ -166,7 +166,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                                                             msGetClause(oClientInfo, sParams),
                                                             "",
                                                             "",
-                                                            PublicEnums.wfEnumDataSources.wfEnumLeadingReadReplica);
+                                                            PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // An aggregate query with no GROUP BY normally returns one row even when nothing
             // matches, with NULL sums. So this check mostly guards against a missing recordset
@@ -234,7 +234,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                                                                msGetClause(oClientInfo, sParams),
                                                                msGetGroup(oClientInfo, sParams),
                                                                msGetOrder(oClientInfo, sParams),
-                                                               PublicEnums.wfEnumDataSources.wfEnumLeadingReadReplica);
+                                                               PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // An empty result leaves lCount at 0, so the report has no pages instead of a single
             // empty one.
@@ -274,7 +274,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                                                             sClause,
                                                             "",
                                                             "",
-                                                            PublicEnums.wfEnumDataSources.wfEnumLeadingReadReplica);
+                                                            PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (!rsData.EOF)
             {

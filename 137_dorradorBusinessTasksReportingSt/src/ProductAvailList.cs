@@ -18,7 +18,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 			sFields = "DISTINCT CONVERT(nvarchar, p.productid) + '_' + CONVERT(nvarchar, ISNULL(pv.MainVariantID,0))";
 			
 			int lRecords;
-			lRecords = DataMethods.glGetDBCount(oClientInfo, msGetTables(), msGetClause(oClientInfo, sParams), sFields, Sys.Data.PublicEnums.wfEnumDataSources.enSecondaryDB);
+			lRecords = DataMethods.glGetDBCount(oClientInfo, msGetTables(), msGetClause(oClientInfo, sParams), sFields, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			if (lRecords > 0)
 			{
@@ -158,7 +158,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 
 			Recordset rsRet;
 			
-			rsRet = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, sGroup, sOrder, Sys.Data.PublicEnums.wfEnumDataSources.enSecondaryDB);
+			rsRet = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, sGroup, sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			//Create a copy of the recordset because we will insert records if combinations are resolved
 			Recordset rsCpy;
@@ -247,7 +247,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 				else
 				{
 					string sGroupTree;
-					sGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.enSecondaryDB);
+					sGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					
 					if (sGroupTree.bIsNotNullOrEmpty()) sClause = DataTools.gsClauseAnd(sClause, "p.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sGroupTree + "%").gs2Sql() + ")");
 					else sClause = DataTools.gsClauseAnd(sClause, "p.ProductGroup=" + sProductGroup.gs2Sql());
@@ -282,7 +282,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 			int lProductID;
 			lProductID = rsCpy.get_Item("EntityProducts").lValue;
 			Recordset rsSubProducts;
-			rsSubProducts = DataMethods.grsGetDBRecordset(oClientInfo, "SubProductID", "tdProductCombinations", "MainProductID=" + lProductID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enSecondaryDB);
+			rsSubProducts = DataMethods.grsGetDBRecordset(oClientInfo, "SubProductID", "tdProductCombinations", "MainProductID=" + lProductID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			while (!rsSubProducts.EOF)
 			{
@@ -325,7 +325,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 			sFields += ", pt.IsCombination AS HiddenCombination";
 			
 			Recordset rsData;
-			rsData = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sClause, sOrder, "", Sys.Data.PublicEnums.wfEnumDataSources.enSecondaryDB);
+			rsData = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sClause, sOrder, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			foreach (Field rsField in rsData.Fields)
 			{

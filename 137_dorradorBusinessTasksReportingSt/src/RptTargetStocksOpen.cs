@@ -31,7 +31,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 			
 			int lRecords;
 			
-			lRecords = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", Sys.Data.PublicEnums.wfEnumDataSources.enSecondaryDB);
+			lRecords = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			if (lRecords > 0)
 			{
@@ -113,7 +113,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 			
 			Recordset rs;
 			
-			rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sRptOrder, Sys.Data.PublicEnums.wfEnumDataSources.enSecondaryDB);
+			rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sRptOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
 			while (!rs.EOF)
 			{
@@ -177,7 +177,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 				else
 				{
 					string sGroupTree;
-					sGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.enSecondaryDB);
+					sGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					
 					if (sGroupTree.bIsNotNullOrEmpty()) sClause = Extensions.gsClauseAnd(sClause, "p.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sGroupTree + "%").gs2Sql() + ")");
 					else sClause = Extensions.gsClauseAnd(sClause, "p.ProductGroup=" + sProductGroup.gs2Sql());

@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
         // The inventory id comes from txtInventory as an integer and is used only to look up the
         // description shown in the caption.
         lInventory = MF.XmlFunctions.gsGetXMLText(sParams, "txtInventory", "").glCInt();
-        sInventoryDesc = DataMethods.gsGetDBValue(oClientInfo, "InventoryDesc", "tdInventory", "InventoryID=" + lInventory.ToString(),"", wfEnumDataSources.wfAppDB);
+        sInventoryDesc = DataMethods.gsGetDBValue(oClientInfo, "InventoryDesc", "tdInventory", "InventoryID=" + lInventory.ToString(),"", wfEnumDataSources.wfDataSourceData);
 
         sCaption = Dictionary.gsTranslate(oClientInfo, "Zählliste") +
         "&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;<SPAN STYLE=\"width:200px;border:1px solid silver;padding:2px;vertical-align:middle;\">" + 
@@ -49,7 +49,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
 	    
         if (nInfoString == I.PublicEnums.wfEnumRptInfoStrings.wfRptGroupInfoString)
         {
-            string sWarehouseDesc = DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + MF.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "").glCInt().ToString(), "", wfEnumDataSources.wfAppDB);
+            string sWarehouseDesc = DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + MF.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "").glCInt().ToString(), "", wfEnumDataSources.wfDataSourceData);
 			// The "$EntityWarehouses$" prefix and the optional "$PageBreak$" suffix are markers
 			// for the report engine. A page break per warehouse is added only when
 			// chkNewWarehousePage is "-1".
@@ -129,7 +129,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
                 sEmptyLine2 = ",'&nbsp;'";
             rsEntities = DataMethods.grsGetDBRecordsetPage(oClientInfo, 1, 25, "'&nbsp;','&nbsp;'," + 
                         "'<TABLE border=0 height=30px width=100%><TR><TD class=head ></TD></TR></TABLE>',"
-                        + "'&nbsp;','&nbsp;' " + sEmptyLine2, "tsEntities", "", "", "", wfEnumDataSources.wfEntityDB);
+                        + "'&nbsp;','&nbsp;' " + sEmptyLine2, "tsEntities", "", "", "", wfEnumDataSources.wfDataSourceData);
             return rsEntities;
         }
 
@@ -301,7 +301,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
         sClause = oArgs.get_sProp("Clause", "");
         sOrder = oArgs.get_sProp("Order", "");
 
-        rsEntities = DataMethods.grsGetDBRecordsetPage(oClientInfo,	lPage, lPageSize, sFields, sTables, sClause, "", sOrder, wfEnumDataSources.wfAppDB);
+        rsEntities = DataMethods.grsGetDBRecordsetPage(oClientInfo,	lPage, lPageSize, sFields, sTables, sClause, "", sOrder, wfEnumDataSources.wfDataSourceData);
 
         while (!rsEntities.EOF)
         {
@@ -490,7 +490,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
         sTables = oArgs.get_sProp("Tables", "");
         sClause = oArgs.get_sProp("Clause", "");
 
-        int lRecCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", wfEnumDataSources.wfAppDB);
+        int lRecCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", wfEnumDataSources.wfDataSourceData);
 
         // No matching records gives 0 pages.
         if (lRecCount > 0) 
@@ -533,7 +533,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
 		        sClause = DataTools.gsClauseAnd(sClause, "tdProductGroups.ProductGroupName=" + sGroupName.gs2Sql());
 	        else
 	        {
-		        sTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sGroupName.gs2Sql(),"", wfEnumDataSources.wfAppDB);
+		        sTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sGroupName.gs2Sql(),"", wfEnumDataSources.wfDataSourceData);
 		        // If the group has no tree path, for example when the name is not found, the
 		        // exact-name filter is used instead.
 		        if (sTree.bIsNotNullOrEmpty())

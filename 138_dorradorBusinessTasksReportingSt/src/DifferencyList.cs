@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             {
                 int lWarehouseID;
                 int.TryParse(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"), out lWarehouseID);
-                string sText = DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lWarehouseID, "", wfEnumDataSources.wfApplication);
+                string sText = DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lWarehouseID, "", wfEnumDataSources.wfDataSourceData);
                 functionReturnValue = "$EntityWarehouses$" + Dictionary.gsTranslate(oClientInfo, "Lager") + ": " + sText + BasicFunctions.IIf(XmlFunctions.gsGetXMLText(sParams, "chkNewWarehousePage") == "-1", "$PageBreak$", "");
                 return functionReturnValue;
             }
@@ -129,7 +129,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             if (!bVariant)
                 sOrder = StringFunctions.Replace(sOrder, ",tdProductVariants.VariantDesc", "", true);
 
-            Recordset rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, nPageSize, sQuery, sTables, sClause, "", sOrder, wfEnumDataSources.wfApplication);
+            Recordset rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, nPageSize, sQuery, sTables, sClause, "", sOrder, wfEnumDataSources.wfDataSourceData);
             Recordset rsResult = DataTools.grsCopyRecordset(rs);
 
             while (!rsResult.EOF)
@@ -289,7 +289,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             }
             sTables = "tdInventoryPos " + sAddTables + " INNER JOIN tdWarehouses ON tdInventoryPos.WarehouseID = tdWarehouses.WarehouseID  INNER JOIN tdInventory ON tdInventoryPos.InventoryID = tdInventory.InventoryID  INNER JOIN tdProducts  LEFT OUTER JOIN tdProductGroups ON tdProducts.ProductGroup = tdProductGroups.ProductGroupName  ON tdInventoryPos.ProductID = tdProducts.ProductID  LEFT JOIN tdProductVariants as FixVariants ON FixVariants.VariantID = tdInventoryPos.FixVariantID";
 
-            lCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", wfEnumDataSources.wfApplication);
+            lCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", wfEnumDataSources.wfDataSourceData);
 
             if (lCount > 0)
             {
@@ -330,7 +330,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
                     sClause = DataTools.gsClauseAnd(sClause, "tdProducts.ProductGroup=" + sProductGroup.gs2Sql());
                 else
                 {
-                    string sSubGroups = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", wfEnumDataSources.wfApplication);
+                    string sSubGroups = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
                     if (sSubGroups.bIsNotNullOrEmpty())
                         sClause = DataTools.gsClauseAnd(sClause, "tdProducts.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sSubGroups + "%").gs2Sql() + ")");
                     else

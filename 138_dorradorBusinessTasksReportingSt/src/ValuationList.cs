@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
 
             if (nInfoString==wfIRpt.PublicEnums.wfEnumRptInfoStrings.wfRptGroupString)
             {
-                sWarehouse = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + DataTypeFunctions.glCInt(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue")).ToString(), "", wfData.PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+                sWarehouse = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + DataTypeFunctions.glCInt(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue")).ToString(), "", wfData.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sRetValue = "$EntityWarehouses$" + Dictionary.gsTranslate(oClientInfo, "Lager") + ": " + sWarehouse + BasicFunctions.IIf(XmlFunctions.gsGetXMLText(sParams, "chkNewWarehousePage") == "-1","$PageBreak$","");
             }
 
@@ -117,7 +117,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             sClause = msGetClause(oClientInfo, sParams);
             sOrderByItems = " tdWarehouses.WarehouseDesc, " + dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder");
 
-            rsRetValue = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, sFrom, sClause, "", sOrderByItems, wfData.PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+            rsRetValue = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, sFrom, sClause, "", sOrderByItems, wfData.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rsRetValue.EOF)
             {
@@ -170,7 +170,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
                 " LEFT OUTER JOIN tdProductGroups ON tdProducts.ProductGroup = tdProductGroups.ProductGroupName " +
                 sInnerJoinFilterCondition + 
                 " INNER JOIN tdWarehouses ON tdInventoryPos.WarehouseID = tdWarehouses.WarehouseID"
-                , sClause, "", "", wfData.PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+                , sClause, "", "", wfData.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             oFooter.gAddItem(Dictionary.gsTranslate(oClientInfo,"Summe:"),wfIRpt.PublicEnums.wfEnumAligns.wfAlignRight);
             if (mbManufacturerNumber(oClientInfo)) oFooter.gAddItem("",wfIRpt.PublicEnums.wfEnumAligns.wfAlignRight);
@@ -217,7 +217,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
                 " LEFT OUTER JOIN tdProductGroups ON tdProducts.ProductGroup = tdProductGroups.ProductGroupName " +
                 sInnerJoinFilterCondition +
                 " INNER JOIN tdWarehouses ON tdInventoryPos.WarehouseID = tdWarehouses.WarehouseID"
-                , sClause, "", "", wfData.PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+                , sClause, "", "", wfData.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             oFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Summe:"), wfIRpt.PublicEnums.wfEnumAligns.wfAlignRight);
             if (mbManufacturerNumber(oClientInfo)) oFooter.gAddItem("", wfIRpt.PublicEnums.wfEnumAligns.wfAlignRight);

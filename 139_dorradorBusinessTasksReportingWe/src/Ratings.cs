@@ -23,7 +23,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
 			mlEntityID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtEntityID"));
-			long lCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(), msGetClause(oClientInfo, sParams), "*", wfEnumDataSources.wfRemote);
+			long lCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(), msGetClause(oClientInfo, sParams), "*", wfEnumDataSources.wfDataSourceData);
 			
 			if (lCount > 0)
 			{
@@ -117,7 +117,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             sSortFields = sOrder;
         	
 			rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lSettingsID, sFields, sTables,
-                sClause, "", sSortFields, wfEnumDataSources.wfRemote);
+                sClause, "", sSortFields, wfEnumDataSources.wfDataSourceData);
 
 			if (mlEntityID == 0)
 			{
@@ -209,7 +209,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 						else
 						{
 						    string sSearchStr = DataMethods .gsGetDBValue(oClientInfo , "ProductGroupTree",
-						        "tdProductGroups", "ProductGroupName=" + DataTools.gsStr2Sql(sProdGrp), "", wfEnumDataSources.wfRemote);
+						        "tdProductGroups", "ProductGroupName=" + DataTools.gsStr2Sql(sProdGrp), "", wfEnumDataSources.wfDataSourceData);
 						    if (sSearchStr.bIsNotNullOrEmpty())
 						        sClauseAdd = "P.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sSearchStr + "%").gs2Sql() + ")";
 						    else
@@ -228,7 +228,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 						else
 						{
 						    string sSearchStr = DataMethods.gsGetDBValue(oClientInfo, "GroupTree",
-						        "tdWPTextGroups", "GroupName=" + DataTools.gsStr2Sql(sTextGrp), "", wfEnumDataSources.wfRemote);
+						        "tdWPTextGroups", "GroupName=" + DataTools.gsStr2Sql(sTextGrp), "", wfEnumDataSources.wfDataSourceData);
 						    if (sSearchStr.bIsNotNullOrEmpty())
 						        sClauseAdd = "T.TextGroup IN (SELECT GroupName FROM tdWPTextGroups WHERE GroupTree LIKE " + (sSearchStr + "%").gs2Sql() + ")";
 						    else
@@ -257,7 +257,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
 			mlEntityID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams,"cboEntityID"));
-			long lCount = DataMethods.glGetDBCount(oClientInfo, "tdRatings", msGetClause(sParams), "distinct RecordID", wfEnumDataSources.wfRemote);
+			long lCount = DataMethods.glGetDBCount(oClientInfo, "tdRatings", msGetClause(sParams), "distinct RecordID", wfEnumDataSources.wfDataSourceData);
 			
 			if (lCount > 0)
 			{
@@ -331,7 +331,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 			sFields += "AVG(CAST(Rating AS Money)) AS Rate";
 
 			rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lSettingsID, sFields, sTables,
-                msGetClause(sParams), "RecordID", sOrder, wfEnumDataSources.wfRemote);
+                msGetClause(sParams), "RecordID", sOrder, wfEnumDataSources.wfDataSourceData);
 
 			return rs;
 		}
@@ -435,7 +435,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 
             if (!string.IsNullOrEmpty(sRegionName))
             {
-                string lstRegiCodes = DataMethods.gsGetDBValue(oClientInfo, "CountryCodes", "tdWPReportRegions", "RegionName=" + sRegionName.gs2Sql(), "", wfEnumDataSources.wfRemote);
+                string lstRegiCodes = DataMethods.gsGetDBValue(oClientInfo, "CountryCodes", "tdWPReportRegions", "RegionName=" + sRegionName.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
                 if (!string.IsNullOrEmpty(lstRegiCodes))
                 {
                     string normRegiCodes = string.Empty;
@@ -606,7 +606,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
         {
             // load all possible user agent definitions
             FastRecordset frsUserAgents = DataMethods.gfrsGetFastRecordset(oClientInfo, "BrowserTypeID, UserAgentString, UserAgentNotString",
-	              "tdWPLogStatBrowserTypes", "BrowserTypeID > 2", "", "", wfEnumDataSources.wfRemote);
+	              "tdWPLogStatBrowserTypes", "BrowserTypeID > 2", "", "", wfEnumDataSources.wfDataSourceData);
             
 			// set this filter to speed up things....
 			string sBaseClause = "tdWPLog.BrowserType IS NULL AND tdWPLog.FirstHit >= " + dtFrom.gs2Sql() + 

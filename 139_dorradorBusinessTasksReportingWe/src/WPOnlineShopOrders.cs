@@ -40,7 +40,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
                     + " INNER JOIN tdSalesOrderTypes sot ON tdSalesOrders.OrderType=sot.OrderType"
                     + " LEFT JOIN tdRepresentatives ON tdSalesOrders.RepresentativeID=tdRepresentatives.RepresentativeID";
             }
-            long lCount = glGetDBCount(oClientInfo, msTables, msGetClause(oClientInfo, sParams), "*", nDataSource: wfEnumDataSources.sqlServer);
+            long lCount = glGetDBCount(oClientInfo, msTables, msGetClause(oClientInfo, sParams), "*", nDataSource: wfEnumDataSources.wfDataSourceData);
             if (lCount > 0)
             {
                 long lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.ReportRowCount);
@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             string sClause = "tdSalesOrders.OrderID = " + glCInt(vntGroupValue).ToString();
 
             sClause = gsClauseAnd(sClause, msGetClause(oClientInfo, sParams));
-            Recordset rs=grsGetDBRecordset(oClientInfo, "SUM(tdSalesOrderPos.InternalTurnover) AS Turnover, SUM(tdSalesOrderPos.InternalRevenue) AS Revenue", msTables, sClause, nDataSource: wfEnumDataSources.sqlServer);
+            Recordset rs=grsGetDBRecordset(oClientInfo, "SUM(tdSalesOrderPos.InternalTurnover) AS Turnover, SUM(tdSalesOrderPos.InternalRevenue) AS Revenue", msTables, sClause, nDataSource: wfEnumDataSources.wfDataSourceData);
             if (rs.EOF)
                 return null;
 
@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
                 sFields = "tdSalesOrders.BookingDate,tdSalesOrders.OrderID AS EntitySalesOrders,tdSalesOrders.OrderNumber, sot.TypeDesc, tdSalesOrders.CustomerID AS EntityCustomers,tdSalesOrders.CustomerNumber,tdSalesOrders.Matchcode,tdRepresentatives.RepresentativeNumber,"
                     + "(tdSalesOrders.OrderSumGross - tdSalesOrders.TaxSum) AS Netto,tdSalesOrders.TaxSum,tdSalesOrders.OrderSumGross,tdSalesOrders.CurrUnit, tdSalesOrders.MemoText";
 
-            rs = grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, msTables, sClause, "", sOrderby, nDataSource: wfEnumDataSources.sqlServer);
+            rs = grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, msTables, sClause, "", sOrderby, nDataSource: wfEnumDataSources.wfDataSourceData);
             return rs;
         }
 
@@ -157,7 +157,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             if (nInfoString == wfEnumRptInfoStrings.DrillDownEntity)
             {
                 sOutValue = gsGetXMLText(sParams, "RptGroupValue", "");
-                rs = grsGetDBRecordset(oClientInfo, "BookingDate,OrderNumber,CustomerNumber,Matchcode", "tdSalesOrders", "tdSalesOrders.OrderID = " + glCInt(sOutValue).ToString(), "", "", nDataSource: wfEnumDataSources.sqlServer);
+                rs = grsGetDBRecordset(oClientInfo, "BookingDate,OrderNumber,CustomerNumber,Matchcode", "tdSalesOrders", "tdSalesOrders.OrderID = " + glCInt(sOutValue).ToString(), "", "", nDataSource: wfEnumDataSources.wfDataSourceData);
                 if (rs.EOF)
                     return null;
                 //' alle DB-Felder
@@ -193,7 +193,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
                     sCustomerGroupClause = "CustomerGroup=" + gsStr2Sql(sCustomerGroup);
                 else
                 {
-                    sCustomerGroupTree = gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + gsStr2Sql(sCustomerGroup), "", wfEnumDataSources.sqlServer);
+                    sCustomerGroupTree = gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + gsStr2Sql(sCustomerGroup), "", wfEnumDataSources.wfDataSourceData);
                     if (sCustomerGroupTree.bIsNotNullOrEmpty())
                         sCustomerGroupClause = "CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + gsStr2Sql(sCustomerGroupTree + "%") + ")";
                     else
@@ -214,7 +214,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
                         sProductGroupClause = "tdSalesOrderPos.ProductGroup=" + gsStr2Sql(sProductGroup);
                     else
                     {
-                        sProductGroupTree = gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + gsStr2Sql(sProductGroup), "", wfEnumDataSources.sqlServer);
+                        sProductGroupTree = gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + gsStr2Sql(sProductGroup), "", wfEnumDataSources.wfDataSourceData);
                         if (sProductGroupTree.bIsNotNullOrEmpty())
                             sProductGroupClause = "tdSalesOrderPos.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sProductGroupTree + "%").gs2Sql() + ")";
                         else

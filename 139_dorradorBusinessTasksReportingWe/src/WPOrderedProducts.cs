@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            long lCount = glGetDBCount(oClientInfo, msFrom, msGetClause(oClientInfo, sParams), "*", nDataSource: wfEnumDataSources.sqlServer);
+            long lCount = glGetDBCount(oClientInfo, msFrom, msGetClause(oClientInfo, sParams), "*", nDataSource: wfEnumDataSources.wfDataSourceData);
 
             if (lCount > 0)
             {
@@ -37,7 +37,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             decimal nRevenue;
             decimal nTurnover;
 
-            Recordset rs = grsGetDBRecordset(oClientInfo, "SUM(tdSalesOrderPos.InternalTurnover) AS SumTurnover, SUM(tdSalesOrderPos.InternalRevenue) AS SumRevenue ", msFrom, msGetClause(oClientInfo, sParams), "", "", nDataSource: wfEnumDataSources.sqlServer);
+            Recordset rs = grsGetDBRecordset(oClientInfo, "SUM(tdSalesOrderPos.InternalTurnover) AS SumTurnover, SUM(tdSalesOrderPos.InternalRevenue) AS SumRevenue ", msFrom, msGetClause(oClientInfo, sParams), "", "", nDataSource: wfEnumDataSources.wfDataSourceData);
             if (rs.EOF)
                 return null;
 
@@ -82,7 +82,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             sClause = msGetClause(oClientInfo, sParams);
             sOrderBy = gsGetXMLText(sParams, "cboOrder", "");
             sFields = "tdSalesOrderPos.ProductID, tdSalesOrderPos.ProductNumber, tdSalesOrderPos.Name1, tdSalesOrderPos.BaseUnit";
-            rs = grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, "tdSalesOrderPos.ProductID AS EntityProducts, tdSalesOrderPos.ProductNumber, tdSalesOrderPos.Name1, SUM(tdSalesOrderPos.Quantity), tdSalesOrderPos.BaseUnit, SUM(tdSalesOrderPos.InternalTurnover), SUM(tdSalesOrderPos.InternalRevenue)", msFrom, sClause, sFields, sOrderBy, nDataSource: wfEnumDataSources.sqlServer);
+            rs = grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, "tdSalesOrderPos.ProductID AS EntityProducts, tdSalesOrderPos.ProductNumber, tdSalesOrderPos.Name1, SUM(tdSalesOrderPos.Quantity), tdSalesOrderPos.BaseUnit, SUM(tdSalesOrderPos.InternalTurnover), SUM(tdSalesOrderPos.InternalRevenue)", msFrom, sClause, sFields, sOrderBy, nDataSource: wfEnumDataSources.wfDataSourceData);
             return rs;
         }
 
@@ -112,7 +112,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
                     sProductGroupClause = "tdSalesOrderPos.ProductGroup=" + gsStr2Sql(sProductGroup);
                 else
                 {
-                    sProductGroupTree = gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + gsStr2Sql(sProductGroup), "", wfEnumDataSources.sqlServer);
+                    sProductGroupTree = gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + gsStr2Sql(sProductGroup), "", wfEnumDataSources.wfDataSourceData);
                     if (sProductGroupTree.bIsNotNullOrEmpty())
                         sProductGroupClause = "tdSalesOrderPos.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sProductGroupTree + "%").gs2Sql() + ")";
                     else

@@ -41,7 +41,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 
 			// The same clause as the body is used so the page count matches the rows that are
 			// actually paged.
-			lSize = DataMethods.glGetDBCount(oClientInfo, this.msFrom, this.msGetClause(oClientInfo, sParams), "*", wfEnumDataSources.eSalesOrders);
+			lSize = DataMethods.glGetDBCount(oClientInfo, this.msFrom, this.msGetClause(oClientInfo, sParams), "*", wfEnumDataSources.wfDataSourceData);
 
 			if (lSize > 0)
 			{
@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 			// that match them, for example the product or product group filter.
 			sClause = DataTools.gsClauseAnd(sClause, this.msGetClause(oClientInfo, sParams));
 
-			rs = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(tdSalesOrderPos.InternalTurnover) AS Turnover, SUM(tdSalesOrderPos.InternalRevenue) AS Revenue", this.msFrom, sClause, "", "", wfEnumDataSources.eSalesOrders);
+			rs = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(tdSalesOrderPos.InternalTurnover) AS Turnover, SUM(tdSalesOrderPos.InternalRevenue) AS Revenue", this.msFrom, sClause, "", "", wfEnumDataSources.wfDataSourceData);
 
 			if (rs.EOF == true)
 			{
@@ -166,7 +166,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 				}
 			}
 
-			rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, this.msFrom, sClause, "", sOrder, wfEnumDataSources.eSalesOrders);
+			rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, this.msFrom, sClause, "", sOrder, wfEnumDataSources.wfDataSourceData);
 			return rs;
 		}
 
@@ -186,7 +186,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 			{
 				sReturn = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
 
-				rs = DataMethods.grsGetDBRecordset(oClientInfo, "BookingDate,OrderNumber,CustomerNumber,Matchcode", "tdSalesOrders", "tdSalesOrders.OrderID = " + DataTypeFunctions.glCInt(sReturn).ToString(), "", "", wfEnumDataSources.eSalesOrders);
+				rs = DataMethods.grsGetDBRecordset(oClientInfo, "BookingDate,OrderNumber,CustomerNumber,Matchcode", "tdSalesOrders", "tdSalesOrders.OrderID = " + DataTypeFunctions.glCInt(sReturn).ToString(), "", "", wfEnumDataSources.wfDataSourceData);
 			
 				if (rs.EOF == true)
 				{
@@ -235,7 +235,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 	                // With subgroups included, every group whose tree path starts with the chosen
 	                // group's path is matched. If the group has no tree entry, only the exact
 	                // group is matched.
-	                sGrpTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sGrp), "", wfEnumDataSources.eSalesOrders);
+	                sGrpTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sGrp), "", wfEnumDataSources.wfDataSourceData);
 
 	                if (sGrpTree.bIsNotNullOrEmpty())
 	                {
@@ -267,7 +267,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 					}
 					else
 					{
-						sGrpTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + DataTools.gsStr2Sql(sPosGrp), "", wfEnumDataSources.eSalesOrders);
+						sGrpTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + DataTools.gsStr2Sql(sPosGrp), "", wfEnumDataSources.wfDataSourceData);
 
 						if (sGrpTree.bIsNotNullOrEmpty())
 						{

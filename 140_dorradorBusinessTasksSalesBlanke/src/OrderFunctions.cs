@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
 
             sWhere = @"bopp.ProductPosID=" + lProductPosID;
 
-            objRs = DataMethods.grsGetDBRecordset(oClientInfo, sClause, sFrom, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+            objRs = DataMethods.grsGetDBRecordset(oClientInfo, sClause, sFrom, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // An unknown position, or one whose blanket order has no linked sales order, yields
             // false before any planning row is written.
@@ -68,13 +68,13 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             // Belegposition
             Int32 l = objRs["InitialSalesOrderPosID"].lValue;
             // Kombinationen
-            Boolean bCombinations = DataMethods.gbGetDBValue(oClientInfo, "CombinationsMark", "tdSalesOrderPos", "OrderPosID=" + l, false, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+            Boolean bCombinations = DataMethods.gbGetDBValue(oClientInfo, "CombinationsMark", "tdSalesOrderPos", "OrderPosID=" + l, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (bCombinations)
             {
                 // Treated as a divisor for the per-component quantity, so zero is replaced by 1 to
                 // avoid a division by zero. With 1, the call-off quantity maps directly onto each
                 // component's BaseQuantityS.
-                Decimal cBaseMengeEinkaufspreis = DataMethods.gcGetDBValue(oClientInfo, "BaseQuantity", "tdSalesOrderPos", "OrderPosID=" + l, 0, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+                Decimal cBaseMengeEinkaufspreis = DataMethods.gcGetDBValue(oClientInfo, "BaseQuantity", "tdSalesOrderPos", "OrderPosID=" + l, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (cBaseMengeEinkaufspreis == 0)
                     cBaseMengeEinkaufspreis = 1;
 
@@ -88,7 +88,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
                 {
                     // Only components with CombinationsMark=0 get their own planning row; each is
                     // keyed by OrderPosID plus OrderPosID2.
-                    Recordset objRs2 = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderPosCombinations", "CombinationsMark=0 AND OrderPosID=" + objRs["InitialSalesOrderPosID"].lValue, "", "", PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+                    Recordset objRs2 = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderPosCombinations", "CombinationsMark=0 AND OrderPosID=" + objRs["InitialSalesOrderPosID"].lValue, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!objRs2.EOF)
                     {
@@ -98,13 +98,13 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
                         sWhere = @"PlanningType=7" +
                                         @" AND OrderPosID=" + lProductPosID + " AND OrderPosID2=" + lCombID;
 
-                        if (!DataMethods.gbDBExists(oClientInfo, "PlanningID", "tdProductPlanning", sWhere, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail))
+                        if (!DataMethods.gbDBExists(oClientInfo, "PlanningID", "tdProductPlanning", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceData))
                         {
                             // The record ID is drawn only when a new row is actually inserted, so
                             // existing rows keep their PlanningID.
                             Int32 lPlanningID = RecordID.glGetNextRecordID(oClientInfo, "tdProductPlanning");
 
-                            Int32 lMainVar = DataMethods.glGetDBValue(oClientInfo, "MAX(VariantID)", "tdSalesOrderPosCombVariants", @"OrderPosID=" + objRs["InitialSalesOrderPosID"].lValue + " AND OrderPosCombID=" + objRs2["OrderPosCombID"].lValue, 0, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+                            Int32 lMainVar = DataMethods.glGetDBValue(oClientInfo, "MAX(VariantID)", "tdSalesOrderPosCombVariants", @"OrderPosID=" + objRs["InitialSalesOrderPosID"].lValue + " AND OrderPosCombID=" + objRs2["OrderPosCombID"].lValue, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                             // A variant found on the initial position is mapped to its main
                             // variant; 0 means no variant and is stored as is.
@@ -142,11 +142,11 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
                 {
                     gbDeleteDispo(oClientInfo, lProductPosID);
                 }
-                else if (!DataMethods.gbDBExists(oClientInfo, "PlanningID", "tdProductPlanning", sWhere, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail))
+                else if (!DataMethods.gbDBExists(oClientInfo, "PlanningID", "tdProductPlanning", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     Int32 lPlanningID = RecordID.glGetNextRecordID(oClientInfo, "tdProductPlanning");
 
-                    Int32 lMainVar = DataMethods.glGetDBValue(oClientInfo, "MAX(VariantID)", "tdSalesOrderPosVariants", @"OrderPosID=" + objRs["InitialSalesOrderPosID"].lValue, 0, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+                    Int32 lMainVar = DataMethods.glGetDBValue(oClientInfo, "MAX(VariantID)", "tdSalesOrderPosVariants", @"OrderPosID=" + objRs["InitialSalesOrderPosID"].lValue, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (lMainVar != 0)
                         lMainVar = SalesOrderPosVarTools.glGetMainVariantID(oClientInfo, objRs["ProductID"].lValue, lMainVar);
@@ -200,7 +200,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
         public static Int32 glCreateOrder(ClientInfo oClientInfo, Int32 lProductPosID)
         {
             // Productpos suchen
-            Recordset objRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBlanketOrderProductPos", "ProductPosID=" + lProductPosID, "", "", PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+            Recordset objRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBlanketOrderProductPos", "ProductPosID=" + lProductPosID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Returns 0 for an unknown position, and also on every other failure below; callers
             // read 0 as no order created.
@@ -210,7 +210,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             // Existiert schon ein Auftrag?
             if (objRs["SalesOrderPosIDOrder"].lValue != 0)
             {
-                Int32 lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + objRs["SalesOrderPosIDOrder"].lValue, 0, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+                Int32 lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + objRs["SalesOrderPosIDOrder"].lValue, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lOrderID != 0)
                     return lOrderID;
             }
@@ -222,12 +222,12 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             if (objRs["SalesOrderPosIDDelivery"].lValue != 0)
                 lSalesOrderInitialPosID = objRs["SalesOrderPosIDDelivery"].lValue;
             else
-                lSalesOrderInitialPosID = DataMethods.glGetDBValue(oClientInfo, "InitialSalesOrderPosID", "tdBlanketOrderProducts", "BlanketOrderProductID=" + objRs["BlanketOrderProductID"].lValue, 0, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+                lSalesOrderInitialPosID = DataMethods.glGetDBValue(oClientInfo, "InitialSalesOrderPosID", "tdBlanketOrderProducts", "BlanketOrderProductID=" + objRs["BlanketOrderProductID"].lValue, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-            Boolean bUseNewPrice = DataMethods.gbGetDBValue(oClientInfo, "UseNewPrice", "tdBlanketOrderProducts", "BlanketOrderProductID=" + objRs["BlanketOrderProductID"].lValue, false, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+            Boolean bUseNewPrice = DataMethods.gbGetDBValue(oClientInfo, "UseNewPrice", "tdBlanketOrderProducts", "BlanketOrderProductID=" + objRs["BlanketOrderProductID"].lValue, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Rahmenbestellung suchen
-            Int32 lBlanketOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + lSalesOrderInitialPosID, 0, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+            Int32 lBlanketOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + lSalesOrderInitialPosID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lBlanketOrderID == 0)
                 return 0;
 
@@ -250,7 +250,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             // A before-event can veto creation; its error text is added to the client errors.
             if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesBlanketOrder", "CreateOrder", "", oProps, ref sError))
             {
-                oClientInfo.oErrors.bAdd(0, sError, "", PublicEnums.wfEnumErrorTypes.wfErrNormal, 0);
+                oClientInfo.oErrors.bAdd(0, sError, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
                 return 0;
             }
@@ -316,7 +316,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             sError = "";
             if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesBlanketOrder", "SavesSalesOrder", "", oSalesOrder, ref sError))
             {
-                oClientInfo.oErrors.bAdd(0, sError, "", PublicEnums.wfEnumErrorTypes.wfErrNormal, 0);
+                oClientInfo.oErrors.bAdd(0, sError, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
                 return 0;
             }
@@ -337,7 +337,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
 
             if (lResult == 0)
             {
-                oClientInfo.oErrors.bAdd(0, oSalesOrder.oMember.get_sProp("Message"), "", PublicEnums.wfEnumErrorTypes.wfErrNormal, 0);
+                oClientInfo.oErrors.bAdd(0, oSalesOrder.oMember.get_sProp("Message"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -359,7 +359,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
         public static Int32 glCreateDelivery(ClientInfo oClientInfo, Int32 lProductPosID)
         {
             // Productpos suchen
-            Recordset objRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBlanketOrderProductPos", "ProductPosID=" + lProductPosID, "", "", PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+            Recordset objRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdBlanketOrderProductPos", "ProductPosID=" + lProductPosID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (objRs.EOF)
                 return 0;
@@ -367,7 +367,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             // Existiert schon ein Lieferschein?
             if (objRs["SalesOrderPosIDDelivery"].lValue != 0)
             {
-                Int32 lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + objRs["SalesOrderPosIDDelivery"].lValue, 0, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+                Int32 lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + objRs["SalesOrderPosIDDelivery"].lValue, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lOrderID != 0)
                     return lOrderID;
             }
@@ -382,24 +382,24 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             lSalesOrderInitialPosID = objRs["SalesOrderPosIDOrder"].lValue;
             if (lSalesOrderInitialPosID != 0)
             {
-                if (!DataMethods.gbDBExists(oClientInfo, "OrderPosID", "tdSalesOrderPos", "OrderPosID=" + lSalesOrderInitialPosID, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail))
+                if (!DataMethods.gbDBExists(oClientInfo, "OrderPosID", "tdSalesOrderPos", "OrderPosID=" + lSalesOrderInitialPosID, PublicEnums.wfEnumDataSources.wfDataSourceData))
                     lSalesOrderInitialPosID = 0;
             }
 
             if (lSalesOrderInitialPosID == 0)
             {
                 // Initiale VKP-Position
-                lSalesOrderInitialPosID = DataMethods.glGetDBValue(oClientInfo, "InitialSalesOrderPosID", "tdBlanketOrderProducts", "BlanketOrderProductID=" + objRs["BlanketOrderProductID"].lValue, 0, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+                lSalesOrderInitialPosID = DataMethods.glGetDBValue(oClientInfo, "InitialSalesOrderPosID", "tdBlanketOrderProducts", "BlanketOrderProductID=" + objRs["BlanketOrderProductID"].lValue, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             else
             {
                 bOrderPosExists = true;
             }
 
-            Boolean bUseNewPrice = DataMethods.gbGetDBValue(oClientInfo, "UseNewPrice", "tdBlanketOrderProducts", "BlanketOrderProductID=" + objRs["BlanketOrderProductID"].lValue, false, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+            Boolean bUseNewPrice = DataMethods.gbGetDBValue(oClientInfo, "UseNewPrice", "tdBlanketOrderProducts", "BlanketOrderProductID=" + objRs["BlanketOrderProductID"].lValue, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Rahmenbestellung suchen
-            Int32 lBlanketOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + lSalesOrderInitialPosID, 0, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+            Int32 lBlanketOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + lSalesOrderInitialPosID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lBlanketOrderID == 0)
                 return 0;
 
@@ -443,7 +443,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             oProps.set_Prop("ProductPosID", lProductPosID);
             if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesBlanketOrder", "CreateDelivery", "", oProps, ref sError))
             {
-                oClientInfo.oErrors.bAdd(0, sError, "", PublicEnums.wfEnumErrorTypes.wfErrNormal, 0);
+                oClientInfo.oErrors.bAdd(0, sError, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -499,7 +499,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             sError = "";
             if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesBlanketOrder", "CreateDeliverySalesOrder", "", oSalesOrder, ref sError))
             {
-                oClientInfo.oErrors.bAdd(0, sError, "", PublicEnums.wfEnumErrorTypes.wfErrNormal, 0);
+                oClientInfo.oErrors.bAdd(0, sError, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -514,7 +514,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             // On failure the document's message is reported, and the call-off keeps its references
             // and planning rows.
             if (lResult == 0)
-                oClientInfo.oErrors.bAdd(0, oSalesOrder.oMember.get_sProp("Message"), "", PublicEnums.wfEnumErrorTypes.wfErrNormal, 0);
+                oClientInfo.oErrors.bAdd(0, oSalesOrder.oMember.get_sProp("Message"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
             else
             {
                 String sSql = "SalesOrderPosIDDelivery = " + oSalesOrderPos.oMember.get_lProp("OrderPosID") + ",MainPosID=" + oSalesOrderPos.oMember.get_lProp("MainPosID");
@@ -610,7 +610,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             if (sCustomerClause.bIsNotNullOrEmpty())
                 sWhere = sWhere.gsClauseAnd(sCustomerClause);
 
-            Recordset objRs = DataMethods.grsGetDBRecordset(oClientInfo, "o.BlanketOrderID", sFrom, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+            Recordset objRs = DataMethods.grsGetDBRecordset(oClientInfo, "o.BlanketOrderID", sFrom, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!objRs.EOF)
             {
@@ -638,7 +638,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             String sSql;
 
             // Rahmenbestellung suchen
-            Int32 lBlanketOrderID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderID", "tdBlanketOrderProducts", "BlanketOrderProductID=" + lBlanketOrderProductID, 0, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+            Int32 lBlanketOrderID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderID", "tdBlanketOrderProducts", "BlanketOrderProductID=" + lBlanketOrderProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Fails with a translated error when the blanket order product line does not exist.
             if (lBlanketOrderID == 0)
             {
@@ -686,18 +686,18 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             DataMethods2.glDBExecute(oClientInfo, sSql);
 
             // Neuer Preis?
-            Boolean bPrice = DataMethods.gbGetDBValue(oClientInfo, "UseNewPrice", "tdBlanketOrderProducts", "BlanketOrderProductID=" + lBlanketOrderProductID, false, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+            Boolean bPrice = DataMethods.gbGetDBValue(oClientInfo, "UseNewPrice", "tdBlanketOrderProducts", "BlanketOrderProductID=" + lBlanketOrderProductID, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Without UseNewPrice, the order position takes over the initial blanket position's
             // price and discount and is flagged as manually priced so it is not recalculated.
             if (!bPrice)
             {
                 // Ausgangsbestellposition
-                Int32 lSalesOrderInitialPosID = DataMethods.glGetDBValue(oClientInfo, "InitialSalesOrderPosID", "tdBlanketOrderProducts", "BlanketOrderProductID=" + lBlanketOrderProductID, 0, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+                Int32 lSalesOrderInitialPosID = DataMethods.glGetDBValue(oClientInfo, "InitialSalesOrderPosID", "tdBlanketOrderProducts", "BlanketOrderProductID=" + lBlanketOrderProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-                Decimal cPrice = DataMethods.gcGetDBValue(oClientInfo, "Price", "tdSalesOrderPos", "OrderPosID=" + lSalesOrderInitialPosID, 0, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+                Decimal cPrice = DataMethods.gcGetDBValue(oClientInfo, "Price", "tdSalesOrderPos", "OrderPosID=" + lSalesOrderInitialPosID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 String sUnit;
-                sUnit = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdSalesOrderPos", "OrderPosID=" + lSalesOrderInitialPosID, "", PublicEnums.wfEnumDataSources.wfDBDSMasterDetail);
+                sUnit = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdSalesOrderPos", "OrderPosID=" + lSalesOrderInitialPosID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 String sPosUnit = oPos.oMember.get_sProp("Unit");
                 // The initial price is converted only when the units differ, so the price refers
                 // to the order position's unit.
@@ -707,7 +707,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
                 }
 
                 oPos.oMember.set_Prop("Price", cPrice);
-                oPos.oMember.set_Prop("Discount", DataMethods.gcGetDBValue(oClientInfo, "Discount", "tdSalesOrderPos", "OrderPosID=" + lSalesOrderInitialPosID, 0, PublicEnums.wfEnumDataSources.wfDBDSMasterDetail));
+                oPos.oMember.set_Prop("Discount", DataMethods.gcGetDBValue(oClientInfo, "Discount", "tdSalesOrderPos", "OrderPosID=" + lSalesOrderInitialPosID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
 
                 oPos.oMember.set_Prop("PriceManual", -1);
             }

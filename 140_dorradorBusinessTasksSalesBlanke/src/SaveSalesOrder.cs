@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             if (Extensions.bIsNullOrEmpty(sBlanektOrderTypes))
             {
                 //Stocking?
-                int ilStocking = DataMethods.glGetDBValue(oClientInfo, "StateOutput", "tdSalesOrderTypes", "OrderType=" + iOrderTypes.ToString(), 0, wfEnumDataSources.wfwwstammdat);
+                int ilStocking = DataMethods.glGetDBValue(oClientInfo, "StateOutput", "tdSalesOrderTypes", "OrderType=" + iOrderTypes.ToString(), 0, wfEnumDataSources.wfDataSourceData);
                 if (ilStocking == 1)
                 {
                     mSaveOrder(oClientInfo, order);
@@ -62,14 +62,14 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             }
 
 
-            bool bWal = DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdSalesOrderTypes", "OrderType=" + iOrderTypes.ToString(), false, wfEnumDataSources.wfwwstammdat);
+            bool bWal = DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdSalesOrderTypes", "OrderType=" + iOrderTypes.ToString(), false, wfEnumDataSources.wfDataSourceData);
             if (bWal)
             {
                 mSaveBlanketOrder(oClientInfo, order); //rahmen
             }
             else
             {
-                int ilProductionOrders = DataMethods.glGetDBValue(oClientInfo, "WarehouseStock", "tdSalesOrderTypes", "OrderType=" + iOrderTypes.ToString(), 0, wfEnumDataSources.wfwwstammdat);
+                int ilProductionOrders = DataMethods.glGetDBValue(oClientInfo, "WarehouseStock", "tdSalesOrderTypes", "OrderType=" + iOrderTypes.ToString(), 0, wfEnumDataSources.wfDataSourceData);
                 if (ilProductionOrders == -1)
                     mSaveDelivery(oClientInfo, order); //lieferung
             }
@@ -89,7 +89,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
 
             SalesOrder order = (SalesOrder)oParam;
             int iOrderType = order.oMember.get_lProp("OrderType");
-            bool bIsBlanket = DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdSalesOrderTypes", "OrderType=" + iOrderType.ToString(), false, wfEnumDataSources.wfwwstammdat);
+            bool bIsBlanket = DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdSalesOrderTypes", "OrderType=" + iOrderType.ToString(), false, wfEnumDataSources.wfDataSourceData);
             if (!bIsBlanket) return;
 
             //beim Ändern eines Rahmenauftrags darf keine Position gelöscht werden 
@@ -225,7 +225,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             if (lRefOrderID != 0)
             {
                 int ilReferOrderTypes = DataMethods.glGetDBValue(oClientInfo, "OrderType", "tdSalesOrders", "OrderID=" + lRefOrderID.ToString());
-                bWal = DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdSalesOrderTypes", "OrderType=" + ilReferOrderTypes.ToString(), false, wfEnumDataSources.wfwwstammdat);
+                bWal = DataMethods.gbGetDBValue(oClientInfo, "IsBlanketOrder", "tdSalesOrderTypes", "OrderType=" + ilReferOrderTypes.ToString(), false, wfEnumDataSources.wfDataSourceData);
             }
 
             // When the reference is not a blanket order, the planned quantities are adjusted only
@@ -340,9 +340,9 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             if (lProductPosID == 0) return;
 
             decimal cQuantity = oPos.oMember.get_cProp("BaseQuantity");
-            decimal cProductQuantity = DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdBlanketOrderProductPos", "ProductPosID=" + lProductPosID.ToString(), 0, wfEnumDataSources.wfwwstammdat);
+            decimal cProductQuantity = DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdBlanketOrderProductPos", "ProductPosID=" + lProductPosID.ToString(), 0, wfEnumDataSources.wfDataSourceData);
             decimal cDiff = cQuantity - cProductQuantity;
-            int lBlanketOrderProductID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderProductID", "tdBlanketOrderProductPos", "ProductPosID=" + lProductPosID.ToString(), 0, wfEnumDataSources.wfwwstammdat);
+            int lBlanketOrderProductID = DataMethods.glGetDBValue(oClientInfo, "BlanketOrderProductID", "tdBlanketOrderProductPos", "ProductPosID=" + lProductPosID.ToString(), 0, wfEnumDataSources.wfDataSourceData);
 
             //subtract/add diff
             mSubPlanningQuantity(oClientInfo, lBlanketOrderProductID, cDiff, oPos.oMember.get_dtProp("DeliveryDate"));

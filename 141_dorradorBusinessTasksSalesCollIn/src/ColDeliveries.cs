@@ -18,7 +18,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
             // XMLDaten einlesen...
             if (!oXMLDoc.loadXML(sXmlParams))
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Einlesen der Prozessparameter"), "", PublicEnums.wfEnumErrorTypes.Normal, 0);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Einlesen der Prozessparameter"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -36,14 +36,14 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
             // Lieferstapelbeschreibung prüfen
             if (string.IsNullOrEmpty(sBatchDesc))
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie eine Stapelbeschreibung an."), "", PublicEnums.wfEnumErrorTypes.Normal, 0);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie eine Stapelbeschreibung an."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
             else
                 if (DataMethods.gbDBExists(oClientInfo, "BatchDesc", "tdCollectiveDeliveryBatches",
-                    "BatchDesc=" + DataTools.gsStr2Sql(sBatchDesc), PublicEnums.wfEnumDataSources.DatabaseOnly))
+                    "BatchDesc=" + DataTools.gsStr2Sql(sBatchDesc), PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die angegebene Stapelbeschreibung ist nicht eindeutig."), "", PublicEnums.wfEnumErrorTypes.Normal, 0);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die angegebene Stapelbeschreibung ist nicht eindeutig."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
 
             // Wenn gar keine Positionen enthalten sind, dann wieder löschen
             if (!DataMethods.gbDBExists(oClientInfo, "BatchID", "tdCollectiveDeliveryBatchPos",
-                "BatchID=" + lBatchID, PublicEnums.wfEnumDataSources.DatabaseOnly))
+                "BatchID=" + lBatchID, PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 DataMethods2.glDBDelete(oClientInfo, "tdCollectiveDeliveryBatches", "BatchID=" + lBatchID);
                 lBatchID = 0;
@@ -91,17 +91,17 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
         public static bool gbDeleteBatch(ClientInfo oClientInfo, Int32 lBatchID)
         {
             if (!DataMethods.gbDBExists(oClientInfo, "BatchID", "tdCollectiveDeliveryBatches", "BatchID=" + lBatchID,
-                    PublicEnums.wfEnumDataSources.DatabaseOnly))
+                    PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kein zu löschender Stapel gefunden."), "", PublicEnums.wfEnumErrorTypes.Normal, 0);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kein zu löschender Stapel gefunden."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
             // A batch with a DeliveryDate counts as processed; its lines and header stay in place.
-            DateTime dtDate = DataMethods.gdtGetDBValue(oClientInfo, "DeliveryDate", "tdCollectiveDeliveryBatches", "BatchID=" + lBatchID, new DateTime(), PublicEnums.wfEnumDataSources.DatabaseOnly);
+            DateTime dtDate = DataMethods.gdtGetDBValue(oClientInfo, "DeliveryDate", "tdCollectiveDeliveryBatches", "BatchID=" + lBatchID, new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (DataTypeFunctions.gbDate((object)dtDate))
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Dieser Stapel wurde bereits verarbeitet und kann daher nicht gelöscht werden."), "", PublicEnums.wfEnumErrorTypes.Normal, 0);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Dieser Stapel wurde bereits verarbeitet und kann daher nicht gelöscht werden."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
@@ -217,7 +217,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                     else  // Auch Untergruppen beachten
                     {
                         sCustomerGroup = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups",
-                            "CustomerGroupName=" + sSql.gs2Sql(), "", PublicEnums.wfEnumDataSources.DatabaseOnly);
+                            "CustomerGroupName=" + sSql.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (sCustomerGroup.bIsNotNullOrEmpty())
                             sContType = DataTools.gsClauseAnd(sContType, "c.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups " +
                                 "WHERE CustomerGroupTree LIKE " + (sCustomerGroup + "%").gs2Sql() + ")");
@@ -239,7 +239,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                     else  // Auch Untergruppen beachten
                     {
                         sProductGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups",
-                            "ProductGroupName=" + sSql.gs2Sql(), "", PublicEnums.wfEnumDataSources.DatabaseOnly);
+                            "ProductGroupName=" + sSql.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (sProductGroup.bIsNotNullOrEmpty())
                             sContType = DataTools.gsClauseAnd(sContType, "p.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups " +
                                 "WHERE ProductGroupTree LIKE " + (sProductGroup + "%").gs2Sql() + ")");
@@ -259,7 +259,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                 string sStates = "";
                 // Order states with TransformLock=-1 are excluded. If there are none, no state
                 // filter is added.
-                rsOrderStates = DataMethods.grsGetDBRecordset(oClientInfo, "StateID", "tdSalesOrderStates", "TransformLock=-1", "", "", PublicEnums.wfEnumDataSources.DatabaseOnly);
+                rsOrderStates = DataMethods.grsGetDBRecordset(oClientInfo, "StateID", "tdSalesOrderStates", "TransformLock=-1", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rsOrderStates.EOF)
                 {
                     if (sStates.bIsNotNullOrEmpty())
@@ -314,7 +314,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
             decimal cAssignedLimit = 0;
 
             bool bNoSingleStocklessProduct = GeneralProperties.gbGetGeneralProperty(oClientInfo, "ColDeliveryNoSingleStocklessProduct", false);
-            rsSalesOrderPos = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sContType, "", "so.OrderID", PublicEnums.wfEnumDataSources.DatabaseOnly);
+            rsSalesOrderPos = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sContType, "", "so.OrderID", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsSalesOrderPos.EOF)
             {
                 cOpenCreditLimit = 0;
@@ -355,10 +355,10 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                     if (lVariantID == 0)
                     {
                         int VariantCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdSalesOrderPosVariants",
-                            "OrderPosID=" + rsSalesOrderPos["OrderPosID"].lValue, "*", Sys.Data.PublicEnums.wfEnumDataSources.DatabaseOnly);
+                            "OrderPosID=" + rsSalesOrderPos["OrderPosID"].lValue, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (VariantCount == 1)
                             lVariantID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "VariantID", "tdSalesOrderPosVariants",
-                                "OrderPosID=" + rsSalesOrderPos["OrderPosID"].lValue, 0, Sys.Data.PublicEnums.wfEnumDataSources.DatabaseOnly);
+                                "OrderPosID=" + rsSalesOrderPos["OrderPosID"].lValue, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                     FrontendApp.AspSalesTools.SalesOrderInfo.gbGetCombinationsStock(oClientInfo, rsSalesOrderPos["OrderID"].lValue, rsSalesOrderPos["OrderPosID"].lValue,
                         ref cStock, true);
@@ -369,7 +369,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                     // are chosen or an OrderPosID list is given.
                     cStock = DataMethods.gcGetDBValue(oClientInfo,
                     "Stock", "tdProductStockInfo", "DivisionNr=" + lDivisionNr + " AND ProductID=" + rsSalesOrderPos["ProductID"].lValue + " AND VariantID=" + lVariantID,
-                    0, PublicEnums.wfEnumDataSources.DatabaseOnly);
+                    0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (bShowWarehouseStockWithoutDispos)
                         cStock -= Stock.StockMain.StockProductInfo.gcGetWarehouseStockNoDispo(oClientInfo, lProductID, lVariantID, lDivisionNr);
@@ -439,7 +439,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                                                             , "tdCollectiveDeliveryBatches cdb "
                                                             + " INNER JOIN tdCollectiveDeliveryBatchPos cdbp ON cdb.BatchID=cdbp.BatchID "
                                                             + " INNER JOIN tdSalesOrderPos sop ON cdbp.OrderPosID=sop.OrderPosID"
-                                                          , "cdb.DeliveryDate is NULL AND cdbp.CustomerID=" + rsSalesOrderPos["CustomerID"].lValue + " AND cdbp.IncludePos=-1", "", "", PublicEnums.wfEnumDataSources.DatabaseOnly);
+                                                          , "cdb.DeliveryDate is NULL AND cdbp.CustomerID=" + rsSalesOrderPos["CustomerID"].lValue + " AND cdbp.IncludePos=-1", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         while (!rs.EOF)
                         {
                             auftragswert += rs["Amount"].cValue;
@@ -448,7 +448,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                         }
 
                         Recordset rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "sop.PriceS+sop.DiscountS*" + cOpenQuantity + "/sop.BaseQuantity as Amount,sop.TaxKey"
-                                                           , "tdSalesOrderPos sop", "sop.OrderPosID=" + rsSalesOrderPos["OrderPosID"].lValue, "", "", PublicEnums.wfEnumDataSources.DatabaseOnly);
+                                                           , "tdSalesOrderPos sop", "sop.OrderPosID=" + rsSalesOrderPos["OrderPosID"].lValue, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         while (!rs2.EOF)
                         {
                             auftragswert += rs2["Amount"].cValue;

@@ -42,13 +42,13 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
             else
                 User.gbSetUserPreference(oClientInfo, "CollectiveDeliveryBatchPrint", "0", true, false);
 
-            dtDeliveryDate = DataMethods.gdtGetDBValue(oClientInfo, "DeliveryDate", "tdCollectiveDeliveryBatches", "BatchID=" + lBatchID.ToString(), System.DateTime.MinValue, PublicEnums.wfEnumDataSources.DBAndCache);
+            dtDeliveryDate = DataMethods.gdtGetDBValue(oClientInfo, "DeliveryDate", "tdCollectiveDeliveryBatches", "BatchID=" + lBatchID.ToString(), System.DateTime.MinValue, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // A batch with a delivery date has already been processed; opening it again is refused
             // with an error.
             if (DataTypeFunctions.gbDate(dtDeliveryDate))
             {
-                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Dieser Stapel wurde bereits verarbeitet."), "", PublicEnums.wfEnumErrorTypes.Error);
+                oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Dieser Stapel wurde bereits verarbeitet."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
 
@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
 
             // Only positions with IncludePos=-1 count, and each order appears once through the
             // grouping by OrderID; the IDs are joined with ";".
-            rs = DataMethods.gfrsGetFastRecordset(oClientInfo, "OrderID", "tdCollectiveDeliveryBatchPos", "BatchID=" + lBatchID.ToString() + " AND IncludePos=-1", "OrderID", "OrderID", PublicEnums.wfEnumDataSources.DBAndCache);
+            rs = DataMethods.gfrsGetFastRecordset(oClientInfo, "OrderID", "tdCollectiveDeliveryBatchPos", "BatchID=" + lBatchID.ToString() + " AND IncludePos=-1", "OrderID", "OrderID", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rs.EOF)
             {
                 if (first)
@@ -322,7 +322,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
 
             // Builds the "OrderPosID-MainVariantID" list that the matching in bProcessItem relies
             // on, e.g. "12-3;15-0".
-            rs = DataMethods.gfrsGetFastRecordset(oClientInfo, "OrderPosID,MainVariantID", "tdCollectiveDeliveryBatchPos", "BatchID=" + lBatchID.ToString() + " AND OrderID=" + lOrderID.ToString() + " AND IncludePos=-1", "", "", PublicEnums.wfEnumDataSources.DBAndCache);
+            rs = DataMethods.gfrsGetFastRecordset(oClientInfo, "OrderPosID,MainVariantID", "tdCollectiveDeliveryBatchPos", "BatchID=" + lBatchID.ToString() + " AND OrderID=" + lOrderID.ToString() + " AND IncludePos=-1", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rs.EOF)
             {
                 if (first)

@@ -73,7 +73,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
             // Order states with TransformLock=-1 are gathered into a list. Orders in those manual
             // states are left out of collective invoicing. With no such states, no condition is
             // added.
-            rsOrderStates = DataMethods.grsGetDBRecordset(oClientInfo, "StateID", "tdSalesOrderStates", "TransformLock=-1", "", "", PublicEnums.wfEnumDataSources.wfOnlyOnlineData);
+            rsOrderStates = DataMethods.grsGetDBRecordset(oClientInfo, "StateID", "tdSalesOrderStates", "TransformLock=-1", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsOrderStates.EOF)                                              //#ZC2025120753721
             {                                                                       //#ZC2025120753721
                 if (OrderStates.bIsNotNullOrEmpty()) OrderStates += ",";            //#ZC2025120753721
@@ -700,7 +700,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
             sBatchID = XmlFunctions.gsGetXMLText(sXmlOrder, "BatchprintID");
             Recordset oRs = DataMethods.grsGetDBRecordsetPQ(oClientInfo,
                 "OrderTypeDesc, OrderNumber, Matchcode", "tdSalesOrders", "OrderID=@OrderID",
-                new QueryParams("OrderID",lOrderID), "", "",PublicEnums.wfEnumDataSources.wfOnlyOnlineData);
+                new QueryParams("OrderID",lOrderID), "", "",PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRs.EOF)
             {
                 sBatchDataDesc = oRs.get_Item("OrderTypeDesc").sValue + " " + oRs.get_Item("OrderNumber").sValue + " ("

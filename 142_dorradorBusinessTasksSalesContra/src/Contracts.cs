@@ -333,7 +333,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
                     return false;
 
                 Recordset rsData = (DataMethods.grsGetDBRecordset(oClientInfo, msGetFields(),
-                   msGetTables(), sClause, "", msGetOrder(), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.DB_Direct));
+                   msGetTables(), sClause, "", msGetOrder(), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 
                 DynamicObject oParams = new DynamicObject();
                 oParams.set_Prop("rsData", rsData);
@@ -355,7 +355,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
                 SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesContracts", "CreateContracts", "", oParams);
                 if (oParams.get_bProp("DoCancel", false))
                 {
-                    oClientInfo.oErrors.bAdd(0, oParams.get_sProp("Msg"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.Error, 0);
+                    oClientInfo.oErrors.bAdd(0, oParams.get_sProp("Msg"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -384,7 +384,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
             {
 
                 string sErrorMessage = Dictionary.gsTranslate(oClientInfo, "Fehler bei bGetItemList.");
-                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.Error, 0);
+                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 oClientInfo.LogSysEvent(sErrorMessage + ":" + e.Message);
                 return false;
 
@@ -562,7 +562,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
             {
 
                 string sErrorMessage = Dictionary.gsTranslate(oClientInfo, "Fehler bei OpenServerProcess.");
-                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.Error, 0);
+                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 oClientInfo.LogSysEvent(sErrorMessage + ":" + e.Message);
                 return false;
 
@@ -793,7 +793,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
                 // ValueOrders to replace the interval count.
                 if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Contracts", "GetNewStartDate", "", oProps, ref sMessage))
                 {
-                    oClientInfo.oErrors.bAdd(0, sMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.Error, 0);
+                    oClientInfo.oErrors.bAdd(0, sMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     // A failing GetNewStartDate handler aborts the whole contract and returns 0
                     // instead of the batch id collected so far.
                     return 0;
@@ -837,7 +837,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
                     // because both are read back together.
                     if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Contracts", "GetEndDate", "", oProps, ref sMessage))
                     {
-                        oClientInfo.oErrors.bAdd(0, sMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.Error, 0);
+                        oClientInfo.oErrors.bAdd(0, sMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         return 0;
                     }
 
@@ -1419,7 +1419,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
             if (dtStartDate < dtPeriodStart || dtStartDate > dtPeriodEnd){
                 sErrorMessage = Dictionary.gsTranslate(oClientInfo, "Für das Startdatum $1 konnte keine gültige Periode ermittelt werden. Bitte prüfen Sie die Geschäftsjahre");
                 sErrorMessage= StringFunctions.Replace(sErrorMessage, "$1",dtStartDate.ToShortDateString());
-			    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.Error, 0);
+			    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 mLogResult(oClientInfo, lBatchIDNew, lContractID, 0, dtStartDate, dtEndDate, sErrorMessage);
 				return 0;
 			}
@@ -1431,7 +1431,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
             if (dtEndDate < dtPeriodStart || dtEndDate > dtPeriodEnd){
                 sErrorMessage = Dictionary.gsTranslate(oClientInfo, "Für das Enddatum $1 konnte keine gültige Periode ermittelt werden. Bitte prüfen Sie die Geschäftsjahre");
                 sErrorMessage = StringFunctions.Replace(sErrorMessage, "$1", dtEndDate.ToShortDateString());
-			    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.Error, 0);
+			    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 mLogResult(oClientInfo, lBatchIDNew, lContractID, 0, dtStartDate, dtEndDate, sErrorMessage);
 				return 0;
 			}
@@ -1489,7 +1489,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
 
             if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Contracts", "GetFactor", "", oManualFactor, ref sErrorMessage))
             {
-                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.Error, 0);
+                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -1593,7 +1593,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
 
             if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Contracts", "CreateOrder", "", oManualFactor, ref sErrorMessage))
             {
-                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.Error, 0);
+                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -1611,7 +1611,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
 
             if (!SysEvents.gbRaiseAfterEventObject(oClientInfo, "Contracts", "CreateOrder", "", oManualFactor, ref sErrorMessage))
             {
-                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.Error, 0);
+                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 

@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
 
             // MainID is the order line ID; the result is joined with ";" into the item list, e.g.
             // "12;15;20".
-            FastRecordset oFRS = DataMethods.gfrsGetFastRecordset(oClientInfo, "MainID", sTable, sClause, "", "MainID", PublicEnums.wfEnumDataSources.wfDBDataSource);
+            FastRecordset oFRS = DataMethods.gfrsGetFastRecordset(oClientInfo, "MainID", sTable, sClause, "", "MainID", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!oFRS.EOF)
             {
@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
             // skipped quietly instead of stopping the run.
             int lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos",
                 "OrderPosID=" + lOrderPosID,
-                0, PublicEnums.wfEnumDataSources.wfDBDataSource);
+                0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lOrderID == 0)
                 return true;
@@ -153,7 +153,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
                 "Value1,Value2,Desc1,Desc2",
                 "tsTempGeneral",
                 sItemClause, "", "",
-                PublicEnums.wfEnumDataSources.wfDBDataSource);
+                PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rsTemp.EOF)
                 return true;
@@ -227,7 +227,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
                     oChangedValues.set_Prop("OrderPosID", lOrderPosID);
                     oChangedValues.set_Prop("ContractID", DataMethods.glGetDBValue(oClientInfo, "ContractID", "tdSalesOrderContracts",
                         "OrderID=" + lOrderID.ToString(),
-                        0, PublicEnums.wfEnumDataSources.wfDBDataSource));
+                        0, PublicEnums.wfEnumDataSources.wfDataSourceData));
                     oChangedValues.set_Prop("ProductID", oSalesOrderPos.oMember.get_lProp("ProductID", 0));
 
                     string sFields = "";
@@ -235,7 +235,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
 
                     // The clause 1=2 returns no rows; the empty recordset only supplies the column
                     // list, so only properties matching a report column end up in the insert.
-                    rsTemp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderContractsChangeReportPos", "1=2", "", "", PublicEnums.wfEnumDataSources.wfDBDataSource);
+                    rsTemp = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderContractsChangeReportPos", "1=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oChangedValues, rsTemp, "", ref sFields, ref sValues);
 

@@ -18,7 +18,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 		internal static string msGetAttributesXSLFile(ClientInfo oClientInfo)
 		{
 			int lSiteID = ToolFunctions.glGetCurrentSiteId(oClientInfo);
-			return DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting=" + DataTools.gsStr2Sql("ebayAttributesXSL" + lSiteID), "", PublicEnums.wfEnumDataSources.wfWeb);
+			return DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting=" + DataTools.gsStr2Sql("ebayAttributesXSL" + lSiteID), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 
 		internal static bool mbSetAttributesXSLFile(ClientInfo oClientInfo, string sFileContent)
@@ -28,9 +28,9 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 			sSQL = StringFunctions.Replace(sSQL, "$01", DataTools.gsStr2Sql("ebayAttributesXSL" + lSiteID), true);
 			sSQL = StringFunctions.Replace(sSQL, "$02", DataTools.gsStr2Sql(sFileContent), true);
 			// The old row is deleted before the insert so that only one row exists per site key.
-			DataMethods2.glDBDelete(oClientInfo, "tsSettings", "Setting=" + DataTools.gsStr2Sql("ebayAttributesXSL" + lSiteID), PublicEnums.wfEnumDataSources.wfWeb);
+			DataMethods2.glDBDelete(oClientInfo, "tsSettings", "Setting=" + DataTools.gsStr2Sql("ebayAttributesXSL" + lSiteID), PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// Success means the insert reported exactly one affected row.
-			if (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfWeb) == 1)
+			if (DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData) == 1)
 				return true;
 			return false;
 		}
@@ -176,7 +176,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
 		public static string gsGetUserItemSpecifics(ClientInfo oClientInfo, string sCategoryID)
 		{
-			return DataTypeFunctions.gsCStr(DataMethods.gsGetDBValue(oClientInfo, "ItemSpecifics", "tdEbayUserItemSpecifics", "SiteID = " + ToolFunctions.glGetCurrentSiteId(oClientInfo) + " AND CategoryID = " + sCategoryID.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfBrowser));
+			return DataTypeFunctions.gsCStr(DataMethods.gsGetDBValue(oClientInfo, "ItemSpecifics", "tdEbayUserItemSpecifics", "SiteID = " + ToolFunctions.glGetCurrentSiteId(oClientInfo) + " AND CategoryID = " + sCategoryID.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData));
 		}
 
 		/// <summary>

@@ -26,7 +26,7 @@ public class Categories {
 		int iSiteId = ToolFunctions.glGetCurrentSiteId(oClientInfo);
 		// Removes all categories of the current site so the tree can be loaded again; always
 		// returns true.
-		DataMethods2.glDBDelete(oClientInfo, "tdebayCategories", "SiteID=" + System.Convert.ToString(iSiteId), PublicEnums.wfEnumDataSources.wfDSMasterSlave);
+		DataMethods2.glDBDelete(oClientInfo, "tdebayCategories", "SiteID=" + System.Convert.ToString(iSiteId), PublicEnums.wfEnumDataSources.wfDataSourceData);
 		return true;
 	}
 
@@ -43,13 +43,13 @@ public class Categories {
 		sSql = StringFunctions.Replace(sSql, "$05", iSiteId, true);
 		sSql = StringFunctions.Replace(sSql, "$06", DataTypeFunctions.glCInt(bReservePriceAllowed), true);
 		// Returns true only when exactly one row was inserted.
-		return DataMethods2.glDBExecute(oClientInfo, sSql, PublicEnums.wfEnumDataSources.wfDSMasterSlave) == 1;
+		return DataMethods2.glDBExecute(oClientInfo, sSql, PublicEnums.wfEnumDataSources.wfDataSourceData) == 1;
 	}
 
 	internal static bool mbDeleteExcludeCategories(ClientInfo oClientInfo)
 	{
 		int iSiteId = ToolFunctions.glGetCurrentSiteId(oClientInfo);
-		DataMethods2.glDBDelete(oClientInfo, "tdebayExcludeCategories", "SiteID=" + System.Convert.ToString(iSiteId), PublicEnums.wfEnumDataSources.wfDSMasterSlave);
+		DataMethods2.glDBDelete(oClientInfo, "tdebayExcludeCategories", "SiteID=" + System.Convert.ToString(iSiteId), PublicEnums.wfEnumDataSources.wfDataSourceData);
 		return true;
 	}
 
@@ -61,13 +61,13 @@ public class Categories {
 		sSql = StringFunctions.Replace(sSql, "$01", lAttributeSetID, true);
 		sSql = StringFunctions.Replace(sSql, "$02", DataTools.gsStr2Sql(sExcludeCategoryID), true);
 		sSql = StringFunctions.Replace(sSql, "$03", iSiteId, true);
-		return DataMethods2.glDBExecute(oClientInfo, sSql, PublicEnums.wfEnumDataSources.wfDSMasterSlave) == 1;
+		return DataMethods2.glDBExecute(oClientInfo, sSql, PublicEnums.wfEnumDataSources.wfDataSourceData) == 1;
 	}
 
 	internal static bool mbDeleteSiteWideCharacteristics(ClientInfo oClientInfo)
 	{
 		int iSiteId = ToolFunctions.glGetCurrentSiteId(oClientInfo);
-		DataMethods2.glDBDelete(oClientInfo, "tdebaySiteWideCharacteristics", "SiteID=" + System.Convert.ToString(iSiteId), PublicEnums.wfEnumDataSources.wfDSMasterSlave);
+		DataMethods2.glDBDelete(oClientInfo, "tdebaySiteWideCharacteristics", "SiteID=" + System.Convert.ToString(iSiteId), PublicEnums.wfEnumDataSources.wfDataSourceData);
 		return true;
 	}
 
@@ -79,13 +79,13 @@ public class Categories {
 		sSql = StringFunctions.Replace(sSql, "$01", lAttributeSetID, true);
 		sSql = StringFunctions.Replace(sSql, "$02", DataTools.gsStr2Sql(sAttributeSetName), true);
 		sSql = StringFunctions.Replace(sSql, "$03", iSiteId, true);
-		return DataMethods2.glDBExecute(oClientInfo, sSql, PublicEnums.wfEnumDataSources.wfDSMasterSlave) == 1;
+		return DataMethods2.glDBExecute(oClientInfo, sSql, PublicEnums.wfEnumDataSources.wfDataSourceData) == 1;
 	}
 
 	internal static bool mbDeleteCharacteristicSets(ClientInfo oClientInfo)
 	{
 		int iSiteId = ToolFunctions.glGetCurrentSiteId(oClientInfo);
-		DataMethods2.glDBDelete(oClientInfo, "tdebayCharacteristicSets", "SiteID=" + System.Convert.ToString(iSiteId), PublicEnums.wfEnumDataSources.wfDSMasterSlave);
+		DataMethods2.glDBDelete(oClientInfo, "tdebayCharacteristicSets", "SiteID=" + System.Convert.ToString(iSiteId), PublicEnums.wfEnumDataSources.wfDataSourceData);
 		return true;
 	}
 
@@ -97,7 +97,7 @@ public class Categories {
 		sSql = StringFunctions.Replace(sSql, "$01", lAttributeSetID, true);
 		sSql = StringFunctions.Replace(sSql, "$02", DataTools.gsStr2Sql(sCategoryID), true);
 		sSql = StringFunctions.Replace(sSql, "$03", iSiteId, true);
-		return DataMethods2.glDBExecute(oClientInfo, sSql, PublicEnums.wfEnumDataSources.wfDSMasterSlave) == 1;
+		return DataMethods2.glDBExecute(oClientInfo, sSql, PublicEnums.wfEnumDataSources.wfDataSourceData) == 1;
 	}
 
 	/// <summary>
@@ -113,7 +113,7 @@ public class Categories {
 		// Without the return policy flag, the return policy set is filtered out by both its ID and
 		// its name.
 		if (!bReturnPolicy) sClause = DataTools.gsClauseAnd(sClause, "AttributeSetID<>2136 AND AttributeSetName<>" + DataTools.gsStr2Sql("Return Policy"));
-		FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "AttributeSetID", "tdebaySiteWideCharacteristics sw", sClause, "", "", PublicEnums.wfEnumDataSources.wfDSMasterSlave);
+		FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "AttributeSetID", "tdebaySiteWideCharacteristics sw", sClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 		int[] lRet = null;
 		int iCount = 0;
 		if (!frs.EOF) {
@@ -129,7 +129,7 @@ public class Categories {
 		frs.Close();
 		// Category-specific characteristic sets are read second so they come after the site-wide
 		// sets in the returned array.
-		frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "AttributeSetID", "tdebayCharacteristicSets", "SiteID=" + System.Convert.ToString(iSiteId) + " AND CategoryID=" + DataTools.gsStr2Sql(sCategoryID), "", "", PublicEnums.wfEnumDataSources.wfDSMasterSlave);
+		frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "AttributeSetID", "tdebayCharacteristicSets", "SiteID=" + System.Convert.ToString(iSiteId) + " AND CategoryID=" + DataTools.gsStr2Sql(sCategoryID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 		if (!frs.EOF) {
 			int[] lSiteWide = lRet;
 			// The array is resized to hold both lists; iCount is still zero when no site-wide set
@@ -160,7 +160,7 @@ public class Categories {
 		// Walks from the category up through its parents until a parent ID is empty or no longer
 		// found; an unknown start ID yields an empty string.
 		while (!string.IsNullOrEmpty(sCategoryID)) {
-			frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "CategoryParentID,CategoryName", "tdebayCategories", "SiteID=" + System.Convert.ToString(iSiteId) + " AND CategoryID=" + DataTools.gsStr2Sql(sCategoryID), "", "", PublicEnums.wfEnumDataSources.wfDSMasterSlave);
+			frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "CategoryParentID,CategoryName", "tdebayCategories", "SiteID=" + System.Convert.ToString(iSiteId) + " AND CategoryID=" + DataTools.gsStr2Sql(sCategoryID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (frs.EOF) {
 				sCategoryID = "";
 			} else {
@@ -269,18 +269,18 @@ public class Categories {
 		int iSiteId = ToolFunctions.glGetCurrentSiteId(oClientInfo);
     // The duration set ID is 0 when the duration type is unknown for this site, which then matches
     // no stored set.
-    int iSetID = DataMethods.glGetDBValue(oClientInfo, "DurationSetID", "tdebayListingDurationTypes", "SiteID=" + System.Convert.ToString(iSiteId) + " AND DurationType=" + DataTools.gsStr2Sql(sDurationType), 0, PublicEnums.wfEnumDataSources.wfDSMasterSlave);
+    int iSetID = DataMethods.glGetDBValue(oClientInfo, "DurationSetID", "tdebayListingDurationTypes", "SiteID=" + System.Convert.ToString(iSiteId) + " AND DurationType=" + DataTools.gsStr2Sql(sDurationType), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 		// A category uses its own duration entry if it has one; otherwise the nearest ancestor
 		// with an entry is used.
-		if (DataMethods.gbDBExists(oClientInfo, "DurationSetID", "tdebayListingDurationCategories", "SiteID=" + System.Convert.ToString(iSiteId) + " AND DurationSetID=" + System.Convert.ToString(iSetID) + " AND CategoryID=" + DataTools.gsStr2Sql(sCategoryID), PublicEnums.wfEnumDataSources.wfDSMasterSlave)) {
+		if (DataMethods.gbDBExists(oClientInfo, "DurationSetID", "tdebayListingDurationCategories", "SiteID=" + System.Convert.ToString(iSiteId) + " AND DurationSetID=" + System.Convert.ToString(iSetID) + " AND CategoryID=" + DataTools.gsStr2Sql(sCategoryID), PublicEnums.wfEnumDataSources.wfDataSourceData)) {
 			sReferenceCategory = sCategoryID;
 		} else {
 			string sParentCategoryID = sCategoryID;
 			while (!string.IsNullOrEmpty(sParentCategoryID)) {
 				// An empty parent ID from the lookup ends the walk, leaving sReferenceCategory
 				// empty.
-				sParentCategoryID = DataMethods.gsGetDBValue(oClientInfo, "CategoryParentID", "tdebayCategories", "SiteID=" + System.Convert.ToString(iSiteId) + " AND CategoryID=" + DataTools.gsStr2Sql(sParentCategoryID), "", PublicEnums.wfEnumDataSources.wfDSMasterSlave);
-				if (DataMethods.gbDBExists(oClientInfo, "DurationSetID", "tdebayListingDurationCategories", "SiteID=" + System.Convert.ToString(iSiteId) + " AND DurationSetID=" + System.Convert.ToString(iSetID) + " AND CategoryID=" + DataTools.gsStr2Sql(sParentCategoryID), PublicEnums.wfEnumDataSources.wfDSMasterSlave)) {
+				sParentCategoryID = DataMethods.gsGetDBValue(oClientInfo, "CategoryParentID", "tdebayCategories", "SiteID=" + System.Convert.ToString(iSiteId) + " AND CategoryID=" + DataTools.gsStr2Sql(sParentCategoryID), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				if (DataMethods.gbDBExists(oClientInfo, "DurationSetID", "tdebayListingDurationCategories", "SiteID=" + System.Convert.ToString(iSiteId) + " AND DurationSetID=" + System.Convert.ToString(iSetID) + " AND CategoryID=" + DataTools.gsStr2Sql(sParentCategoryID), PublicEnums.wfEnumDataSources.wfDataSourceData)) {
 					sReferenceCategory = sParentCategoryID;
 					// Clearing the parent ID stops the walk at the first ancestor that has an
 					// entry.
@@ -289,7 +289,7 @@ public class Categories {
 			}
 		}
     if (!string.IsNullOrEmpty(sReferenceCategory)) {
-      frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "elds.Duration", "tdebayListingDurationCategories eldc INNER JOIN tdebayListingDurationSets elds ON eldc.SiteID=elds.SiteID AND eldc.DurationSetID=elds.DurationSetID", "eldc.SiteID="+System.Convert.ToString(iSiteId) + " AND eldc.DurationSetID=" + iSetID + " AND eldc.CategoryID=" + DataTools.gsStr2Sql(sReferenceCategory), "", "Duration", PublicEnums.wfEnumDataSources.wfDSMasterSlave);
+      frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "elds.Duration", "tdebayListingDurationCategories eldc INNER JOIN tdebayListingDurationSets elds ON eldc.SiteID=elds.SiteID AND eldc.DurationSetID=elds.DurationSetID", "eldc.SiteID="+System.Convert.ToString(iSiteId) + " AND eldc.DurationSetID=" + iSetID + " AND eldc.CategoryID=" + DataTools.gsStr2Sql(sReferenceCategory), "", "Duration", PublicEnums.wfEnumDataSources.wfDataSourceData);
       if (!frs.EOF) {
         sRet = new string[frs.RecordCount];
         while (!frs.EOF) {
@@ -307,7 +307,7 @@ public class Categories {
     // When no category-specific durations were found, all durations of the set are returned
     // instead.
     if (sRet == null) {
-      frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "Duration", "tdebayListingDurationSets", "SiteID=" + System.Convert.ToString(iSiteId) + " AND DurationSetID=" + iSetID, "", "Duration", PublicEnums.wfEnumDataSources.wfDSMasterSlave);
+      frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "Duration", "tdebayListingDurationSets", "SiteID=" + System.Convert.ToString(iSiteId) + " AND DurationSetID=" + iSetID, "", "Duration", PublicEnums.wfEnumDataSources.wfDataSourceData);
       if (!frs.EOF) {
         sRet = new string[frs.RecordCount];
         while (!frs.EOF) {
@@ -587,7 +587,7 @@ public class EventOpenItemAddPaymentDebt : dorrador.Sys.Main.ISysEvents2 {
 			bCompleted = oEventParams.get_bProp("Completed");
 			lAccountID = oEventParams.get_lProp("AccountID");
 			sDocumentNumber = oEventParams.get_sProp("DocumentNumber");
-			oPayRs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdOpenItemsDebtMain", "OpenItemID=" + System.Convert.ToString(lOpenItemId), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDSMaster);
+			oPayRs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdOpenItemsDebtMain", "OpenItemID=" + System.Convert.ToString(lOpenItemId), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// Continues only when payments plus cash discount cover the invoiced sum, so partial
 			// payments change nothing.
 			if (oPayRs.get_Item("SumInvoiced").cValue > oPayRs.get_Item("SumPayed").cValue + oPayRs.get_Item("SumCashDiscount").cValue)
@@ -595,15 +595,15 @@ public class EventOpenItemAddPaymentDebt : dorrador.Sys.Main.ISysEvents2 {
 				return;
 			// The sales order is found by the document number matching either its order number or
 			// its reference text.
-			lOrderId = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrders", "OrderNumber=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sDocumentNumber) + " or ReferenceText=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sDocumentNumber), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDSMaster);
+			lOrderId = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrders", "OrderNumber=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sDocumentNumber) + " or ReferenceText=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sDocumentNumber), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lOrderId == 0)
 				return;
 			// Each order position carries the marketplace item ID in its reference number.
-			oOrderPosRs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "tdSalesOrderPos.ReferenceNumber,tdSalesOrders.CustomerID", "tdSalesOrderPos inner join tdSalesOrders on tdSalesOrderPos.OrderID = tdSalesOrders.OrderID", "tdSalesOrders.OrderID=" + System.Convert.ToString(lOrderId), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDSMaster);
+			oOrderPosRs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "tdSalesOrderPos.ReferenceNumber,tdSalesOrders.CustomerID", "tdSalesOrderPos inner join tdSalesOrders on tdSalesOrderPos.OrderID = tdSalesOrders.OrderID", "tdSalesOrders.OrderID=" + System.Convert.ToString(lOrderId), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!oOrderPosRs.EOF) {
 				// Matching is limited to marketplace items sold to the same customer, so an item
 				// ID reused for other buyers is left alone.
-				oOrderRs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdebayItems inner join tdSalesOrders on tdSalesOrders.OrderID = tdebayItems.OrderID", "ItemID=" + dorrador.Sys.Data.DataTools.gsStr2Sql(oOrderPosRs.get_Item("ReferenceNumber").sValue) + " and tdSalesOrders.CustomerID=" + oOrderPosRs.get_Item("CustomerID").lValue.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDSMaster);
+				oOrderRs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdebayItems inner join tdSalesOrders on tdSalesOrders.OrderID = tdebayItems.OrderID", "ItemID=" + dorrador.Sys.Data.DataTools.gsStr2Sql(oOrderPosRs.get_Item("ReferenceNumber").sValue) + " and tdSalesOrders.CustomerID=" + oOrderPosRs.get_Item("CustomerID").lValue.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				while (!oOrderRs.EOF) {
 					// have to find one
 					dorrador.BusinessTasks.Sales.Ebay.Items.gbMarkAsPaid(oClientInfo, oOrderRs.get_Item("ItemID").sValue, oOrderRs.get_Item("TransactionID").sValue);

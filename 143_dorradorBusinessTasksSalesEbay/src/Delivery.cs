@@ -18,7 +18,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 			int lSiteID = ToolFunctions.glGetCurrentSiteId(oClientInfo);
 			Collection oDeliveries = new Collection();
 			Recordset oRecset1 = null;
-			Recordset oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "esc.*,sc.ShipmentCondDesc", "tdebayShipmentConditions esc INNER JOIN tdShipmentConditions sc ON sc.ShipmentCondName=esc.ShipmentConditionName", "SiteID=" + lSiteID.ToString(), "", "", PublicEnums.wfEnumDataSources.ewfCacheThenView);
+			Recordset oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "esc.*,sc.ShipmentCondDesc", "tdebayShipmentConditions esc INNER JOIN tdShipmentConditions sc ON sc.ShipmentCondName=esc.ShipmentConditionName", "SiteID=" + lSiteID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!(oRecset.EOF))
 			{
 				ShipmentCondition oCond = new ShipmentCondition();
@@ -29,7 +29,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 				
 				// ServiceID is taken from the outer row, so this query runs once for every
 				// shipment condition.
-				oRecset1 = (Recordset) DataMethods.grsGetDBRecordsetCache(oClientInfo, "ServiceDesc,Expedited,International,ServiceName", "tdebayShippingServices", "SiteID=" + lSiteID.ToString() + " AND ServiceID=" + oRecset.get_Item("ShippingServiceID").sValue, "", "", PublicEnums.wfEnumDataSources.ewfViewThenWriteCache);
+				oRecset1 = (Recordset) DataMethods.grsGetDBRecordsetCache(oClientInfo, "ServiceDesc,Expedited,International,ServiceName", "tdebayShippingServices", "SiteID=" + lSiteID.ToString() + " AND ServiceID=" + oRecset.get_Item("ShippingServiceID").sValue, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (!(oRecset1.EOF))
 				{
 					oCond.sShippingServiceName = (string) oRecset1.get_Item(3).sValue;
@@ -40,7 +40,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 				// Closed on every pass, because the variable is reused for the next condition.
 				oRecset1.Close();
 				
-				oCond.sShippingLocationDesc = (string) DataMethods.gsGetDBValueCache(oClientInfo, "LocationDesc", "tdebayShippingLocations", "SiteID=" + lSiteID.ToString() + " AND LocationName=" + DataTools.gsStr2Sql(oRecset.get_Item("ShippingLocationName").sValue), "", PublicEnums.wfEnumDataSources.ewfViewThenWriteCache);
+				oCond.sShippingLocationDesc = (string) DataMethods.gsGetDBValueCache(oClientInfo, "LocationDesc", "tdebayShippingLocations", "SiteID=" + lSiteID.ToString() + " AND LocationName=" + DataTools.gsStr2Sql(oRecset.get_Item("ShippingLocationName").sValue), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
 				// Each condition gets its own price for this product, formatted as a string.
 				oCond.sPrice = (string) gsGetDeliveryCosts(oClientInfo, oRecset.get_Item("ShipmentConditionName").sValue, oRecset.get_Item("ShippingLocationName").sValue, lProductID, lVariantID);
@@ -63,26 +63,26 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 			{
 				if (!string.IsNullOrEmpty(sShippingLocationName))
 				{
-					string sCountryID = (string) DataMethods.gsGetDBValueCache(oClientInfo, "CountryID", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.ewfCacheThenView);
-					string sCountryGroupName = (string) DataMethods.gsGetDBValueCache(oClientInfo, "CountryGroupName", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.ewfCacheThenView);
+					string sCountryID = (string) DataMethods.gsGetDBValueCache(oClientInfo, "CountryID", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+					string sCountryGroupName = (string) DataMethods.gsGetDBValueCache(oClientInfo, "CountryGroupName", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					int lCalculationBase = 0;
-					decimal cProductWeight = (decimal) DataMethods.gcGetDBValue(oClientInfo, "ProductWeight", "tdProducts", "ProductID = " + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.ewfCacheThenView);
+					decimal cProductWeight = (decimal) DataMethods.gcGetDBValue(oClientInfo, "ProductWeight", "tdProducts", "ProductID = " + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					int lTmp = GeneralProperties.glGetGeneralProperty(oClientInfo, "ebayPriceCustomerID", 0, 0, 0);
-					int lPriceListID = DataMethods.glGetDBValue(oClientInfo, "PriceListID", "tdCustomers", "CustomerID = " + lTmp.ToString(), 0, PublicEnums.wfEnumDataSources.ewfCacheThenView);
+					int lPriceListID = DataMethods.glGetDBValue(oClientInfo, "PriceListID", "tdCustomers", "CustomerID = " + lTmp.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					// Prices come from the list of the customer named in "ebayPriceCustomerID".
 					// When that gives no list, the web shop template customer is used instead.
 					if (lPriceListID == 0)
 					{
 						lTmp = GeneralProperties.glGetGeneralProperty(oClientInfo, "Template_WebShopCustomer", 0, 0, 0);
-						lPriceListID = DataMethods.glGetDBValue(oClientInfo, "PriceListID", "tdCustomers", "CustomerID = " + lTmp.ToString(), 0, PublicEnums.wfEnumDataSources.ewfCacheThenView);
+						lPriceListID = DataMethods.glGetDBValue(oClientInfo, "PriceListID", "tdCustomers", "CustomerID = " + lTmp.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					}
 					
 					// A product without a variant is stored with a NULL VariantID, which ISNULL
 					// maps to 0 so that the default lVariantID matches it.
-					decimal cSalesPrice = (decimal) DataMethods.gcGetDBValue(oClientInfo, "plp.Price", "tdPriceLists pl INNER JOIN tdPriceListProducts plp ON pl.PriceListID=plp.PriceListID", "pl.PriceListID= " + lPriceListID + " AND plp.ProductID=" + lProductID.ToString() + " AND ISNULL(plp.VariantID,0)=" + lVariantID.ToString(), 0, PublicEnums.wfEnumDataSources.ewfCacheThenView);
+					decimal cSalesPrice = (decimal) DataMethods.gcGetDBValue(oClientInfo, "plp.Price", "tdPriceLists pl INNER JOIN tdPriceListProducts plp ON pl.PriceListID=plp.PriceListID", "pl.PriceListID= " + lPriceListID + " AND plp.ProductID=" + lProductID.ToString() + " AND ISNULL(plp.VariantID,0)=" + lVariantID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					
 					
-					lCalculationBase = DataMethods.glGetDBValue(oClientInfo, "CalculationBase", "tdShipmentConditions", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentConditionName), 0, PublicEnums.wfEnumDataSources.ewfCacheThenView);
+					lCalculationBase = DataMethods.glGetDBValue(oClientInfo, "CalculationBase", "tdShipmentConditions", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentConditionName), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					
 					// Base 0 compares scale thresholds against the sales price and base 1 against
 					// the product weight. Any other base leaves the amount at 0.
@@ -110,7 +110,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 					sValue = (string) DataTypeFunctions.gsCStr(cSalesAmount);
 					
 					string sInternalCurrency = (string) Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod);
-					string sEbayPrices = (string) DataMethods.gsGetDBValueCache(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName=" + DataTools.gsStr2Sql("ebayCurrency"), "", PublicEnums.wfEnumDataSources.ewfCacheThenView);
+					string sEbayPrices = (string) DataMethods.gsGetDBValueCache(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName=" + DataTools.gsStr2Sql("ebayCurrency"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					
 					// Conversion happens only when an eBay currency is configured and differs from
 					// the internal one. Otherwise the amount stays in internal currency.
@@ -143,8 +143,8 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 			{
 				if (!string.IsNullOrEmpty(sShippingLocationName))
 				{
-					string sCountryID = (string) DataMethods.gsGetDBValueCache(oClientInfo, "CountryID", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.ewfCacheThenView);
-					string sCountryGroupName = (string) DataMethods.gsGetDBValueCache(oClientInfo, "CountryGroupName", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.ewfCacheThenView);
+					string sCountryID = (string) DataMethods.gsGetDBValueCache(oClientInfo, "CountryID", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+					string sCountryGroupName = (string) DataMethods.gsGetDBValueCache(oClientInfo, "CountryGroupName", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					int lCalculationBase = 0;
 					
 					if (!(string.IsNullOrEmpty(sCountryID)))
@@ -158,7 +158,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 					sValue = (string) DataTypeFunctions.gsCStr(cPurchaseAmount);
 					
 					string sInternalCurrency = (string) Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod);
-					string sEbayPrices = (string) DataMethods.gsGetDBValueCache(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName=" + DataTools.gsStr2Sql("ebayCurrency"), "", PublicEnums.wfEnumDataSources.ewfCacheThenView);
+					string sEbayPrices = (string) DataMethods.gsGetDBValueCache(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName=" + DataTools.gsStr2Sql("ebayCurrency"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (!string.IsNullOrEmpty(sEbayPrices))
 					{
 						if (!(sInternalCurrency == sEbayPrices))
@@ -188,9 +188,9 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 				int lPriceTypeAmount = 0;
 				decimal cConvertedAmount = (decimal) 0;
 				
-				int lCalculationBase = DataMethods.glGetDBValue(oClientInfo, "CalculationBase", "tdShipmentConditions", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName), 0, PublicEnums.wfEnumDataSources.ewfCacheThenView);
+				int lCalculationBase = DataMethods.glGetDBValue(oClientInfo, "CalculationBase", "tdShipmentConditions", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
-				oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "sc.PriceType,sc.ExemptPriceType,sc.ExemptAmount,sp.Price,PurchaseAmount", "tdShipmentCountries sc LEFT JOIN tdShipmentCountryPrices sp ON sp.ShipmentCondName=sc.ShipmentCondName AND sp.CountryID=sc.CountryID", "sp.Quantity=0 AND sc.ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND sc.CountryID=" + DataTools.gsStr2Sql(sCountryID), "", "", PublicEnums.wfEnumDataSources.ewfCacheThenView);
+				oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "sc.PriceType,sc.ExemptPriceType,sc.ExemptAmount,sp.Price,PurchaseAmount", "tdShipmentCountries sc LEFT JOIN tdShipmentCountryPrices sp ON sp.ShipmentCondName=sc.ShipmentCondName AND sp.CountryID=sc.CountryID", "sp.Quantity=0 AND sc.ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND sc.CountryID=" + DataTools.gsStr2Sql(sCountryID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
 				if (!(oRecset.EOF))
 				{
@@ -214,7 +214,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 					throw new Exception("Werte konnte nicht konvertiert werden!");
 				}
 				
-				oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "ScaleAmount,PurchaseAmount,SalesAmount", "tdShipmentCountryScalePrices", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND CountryID=" + DataTools.gsStr2Sql(sCountryID), "", "ScaleAmount", PublicEnums.wfEnumDataSources.ewfCacheThenView);
+				oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "ScaleAmount,PurchaseAmount,SalesAmount", "tdShipmentCountryScalePrices", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND CountryID=" + DataTools.gsStr2Sql(sCountryID), "", "ScaleAmount", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
 				while (!(oRecset.EOF))
 				{
@@ -271,9 +271,9 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 				int lPriceTypeAmount = 0;
 				decimal cConvertedAmount = (decimal) 0;
 				
-				int lCalculationBase = DataMethods.glGetDBValue(oClientInfo, "CalculationBase", "tdShipmentConditions", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName), 0, PublicEnums.wfEnumDataSources.ewfCacheThenView);
+				int lCalculationBase = DataMethods.glGetDBValue(oClientInfo, "CalculationBase", "tdShipmentConditions", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
-				Recordset oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "ExemptPriceType,ExemptAmount,PurchaseAmount,SalesAmount,PriceType", "tdShipmentCountryGroups", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND CountryGroupName=" + DataTools.gsStr2Sql(sCountryGroupName), "", "", PublicEnums.wfEnumDataSources.ewfCacheThenView);
+				Recordset oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "ExemptPriceType,ExemptAmount,PurchaseAmount,SalesAmount,PriceType", "tdShipmentCountryGroups", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND CountryGroupName=" + DataTools.gsStr2Sql(sCountryGroupName), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (!(oRecset.EOF))
 				{
 					cSalesAmount = (decimal) oRecset.get_Item("SalesAmount").cValue;
@@ -295,7 +295,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 				
 				
 				
-				oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "ScaleAmount,PurchaseAmount,SalesAmount", "tdShipmentCountryGroupPrices", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND CountryGroupName=" + DataTools.gsStr2Sql(sCountryGroupName), "", "ScaleAmount", PublicEnums.wfEnumDataSources.ewfCacheThenView);
+				oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "ScaleAmount,PurchaseAmount,SalesAmount", "tdShipmentCountryGroupPrices", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND CountryGroupName=" + DataTools.gsStr2Sql(sCountryGroupName), "", "ScaleAmount", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
 				
 				while (!(oRecset.EOF))

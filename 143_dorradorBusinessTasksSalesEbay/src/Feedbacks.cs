@@ -111,7 +111,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay {
                                     "OriginalItemID"              , 
                                     "tdebaySecondChances"         , 
                                     "ItemID=" + DataTools.gsStr2Sql( sItemID ) , 
-                                    PublicEnums.wfEnumDataSources.MainData) ) 
+                                    PublicEnums.wfEnumDataSources.wfDataSourceData) ) 
                         sTransactionID = "0"  ; // gemäss dok.
 
                     CompleteSaleRequestType oApiRequest          = new CompleteSaleRequestType() ;

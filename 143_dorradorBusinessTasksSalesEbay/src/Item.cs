@@ -531,7 +531,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 // the product has an image marked as main picture.
                 if (StringFunctions.InStr(-1, sDescription, sPicturePlaceHolder, true) > 0)
                 {
-                    int lDocumentID = Sys.Data.DataMethods.glGetDBValue(moClientInfo, "ds.DocumentID", "tdDocumentReferences dr JOIN tdDocuments ds ON ds.DocumentID = dr.DocumentID AND dr.IsMainPicture = -1 JOIN tsDocumentTypes dt ON dt.DocumentType = 'Image' AND dt.DocumentTypeID = ds.DocumentType", "dr.TypeID = 2 AND SystemDoc = 0 AND ISNULL(PrivateDocID, 0) < 1 AND dr.ReferenceID = " + lProductID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                    int lDocumentID = Sys.Data.DataMethods.glGetDBValue(moClientInfo, "ds.DocumentID", "tdDocumentReferences dr JOIN tdDocuments ds ON ds.DocumentID = dr.DocumentID AND dr.IsMainPicture = -1 JOIN tsDocumentTypes dt ON dt.DocumentType = 'Image' AND dt.DocumentTypeID = ds.DocumentType", "dr.TypeID = 2 AND SystemDoc = 0 AND ISNULL(PrivateDocID, 0) < 1 AND dr.ReferenceID = " + lProductID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lDocumentID > 0)
                     {
                         // Image-Objekt erstellen
@@ -557,10 +557,10 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                     // When the product has web shop document rows, those eBay documents are used
                     // in PosID order; otherwise the non-main image references are used in path
                     // order. msReplacePlaceholder uses the same queries so the numbers match.
-                    if (Sys.Data.DataMethods.gbDBExists(moClientInfo, "ProductID", "tdWebShopProductDocuments", "ProductID = " + lProductID, Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner))
-                        rsSecDocs = Sys.Data.DataMethods.grsGetDBRecordset(moClientInfo, sDocIDList, "tdDocuments AS ds INNER JOIN tdDocumentReferences AS dp ON ds.DocumentID = dp.DocumentID AND TypeID = 2 LEFT OUTER JOIN tdWebShopProductDocuments AS wspd ON wspd.DocumentID = dp.DocumentID AND wspd.ProductID = dp.ReferenceID INNER JOIN tsDocumentTypes AS ts ON ts.DocumentTypeID = ds.documentType LEFT JOIN tdDocumentGroups dg ON ds.DocumentGroup = dg.DocumentGroupName", " ISNULL(wspd.WebShopID, 1) = 1 AND ebay <> 0 AND dp.ReferenceID = " + lProductID, "", "PosID, DocumentDesc", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                    if (Sys.Data.DataMethods.gbDBExists(moClientInfo, "ProductID", "tdWebShopProductDocuments", "ProductID = " + lProductID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
+                        rsSecDocs = Sys.Data.DataMethods.grsGetDBRecordset(moClientInfo, sDocIDList, "tdDocuments AS ds INNER JOIN tdDocumentReferences AS dp ON ds.DocumentID = dp.DocumentID AND TypeID = 2 LEFT OUTER JOIN tdWebShopProductDocuments AS wspd ON wspd.DocumentID = dp.DocumentID AND wspd.ProductID = dp.ReferenceID INNER JOIN tsDocumentTypes AS ts ON ts.DocumentTypeID = ds.documentType LEFT JOIN tdDocumentGroups dg ON ds.DocumentGroup = dg.DocumentGroupName", " ISNULL(wspd.WebShopID, 1) = 1 AND ebay <> 0 AND dp.ReferenceID = " + lProductID, "", "PosID, DocumentDesc", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     else
-                        rsSecDocs = Sys.Data.DataMethods.grsGetDBRecordset(moClientInfo, sDocIDList, "tdDocumentReferences dr JOIN tdDocuments ds ON ds.DocumentID = dr.DocumentID AND dr.IsMainPicture <> -1 JOIN tsDocumentTypes dt ON dt.DocumentType = 'Image' AND dt.DocumentTypeID = ds.DocumentType", "dr.TypeID = 2 AND SystemDoc = 0 AND ISNULL(PrivateDocID, 0) < 1 AND dr.ReferenceID = " + lProductID, "", "ds.DocumentPath", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                        rsSecDocs = Sys.Data.DataMethods.grsGetDBRecordset(moClientInfo, sDocIDList, "tdDocumentReferences dr JOIN tdDocuments ds ON ds.DocumentID = dr.DocumentID AND dr.IsMainPicture <> -1 JOIN tsDocumentTypes dt ON dt.DocumentType = 'Image' AND dt.DocumentTypeID = ds.DocumentType", "dr.TypeID = 2 AND SystemDoc = 0 AND ISNULL(PrivateDocID, 0) < 1 AND dr.ReferenceID = " + lProductID, "", "ds.DocumentPath", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!rsSecDocs.EOF)
                     {
@@ -636,7 +636,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             // The currency comes from the eBay definition table for the current site and the
             // configured currency name; 0 is used when none matches, and is cast straight to the
             // currency enum.
-            lCurrencyID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CurrencyID", "tdebayCurrencies", "SiteID=" + lSiteID + " AND CurrencyName=" + Sys.Data.DataTools.gsStr2Sql(oEbayProps.get_sProp("ebayCurrency", "")), 0, Sys.Data.PublicEnums.wfEnumDataSources.eBay);//Waehrung aus ebay - Defintionstabelle auf Basis de eingestellten Waehrung
+            lCurrencyID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CurrencyID", "tdebayCurrencies", "SiteID=" + lSiteID + " AND CurrencyName=" + Sys.Data.DataTools.gsStr2Sql(oEbayProps.get_sProp("ebayCurrency", "")), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);//Waehrung aus ebay - Defintionstabelle auf Basis de eingestellten Waehrung
 
             // An unknown country name leaves the enum at its default value, which is still marked
             // as specified.
@@ -1476,22 +1476,22 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             if (lProductID > 0)
             {
                 this.lProductID = lProductID;
-                Sys.Data.FastRecordset rsProdDescAndCategory = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "p.Name1,p.Name2", "tdProducts p", "p.ProductID=" + lProductID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                Sys.Data.FastRecordset rsProdDescAndCategory = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "p.Name1,p.Name2", "tdProducts p", "p.ProductID=" + lProductID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // Title is Name1 and Name2 joined with a space, so an empty Name2 leaves a
                 // trailing space.
                 sTitle = rsProdDescAndCategory.get_Item(0).sValue + " " + rsProdDescAndCategory.get_Item(1).sValue;
 
                 string sSQLWhere = "ProductID=" + lProductID.ToString();
-                sUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ISNULL(SalesUnit,BaseUnit)", "tdProducts", sSQLWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                sUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ISNULL(SalesUnit,BaseUnit)", "tdProducts", sSQLWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-                int lTaxation = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "Taxation", "tdProducts", sSQLWhere, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                int lTaxation = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "Taxation", "tdProducts", sSQLWhere, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 decimal cTaxRate = Sys.Main.Tax.gcGetTaxRate(oClientInfo, lTaxation, "", System.DateTime.Now);
                 sVATPercent = DataTypeFunctions.gsCStr(cTaxRate);
 
                 //die Kategorien aus der DB holen
                 //----------------------------------------------------------------------
-                if (string.IsNullOrEmpty(sPrimaryCategoryID)) sPrimaryCategoryID = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "EbayPrimaryCategory", "tdProducts p inner join tdProductGroups g on p.ProductGroup=g.ProductGroupName", "ProductID=" + lProductID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
-                if (string.IsNullOrEmpty(sSecondaryCategoryID)) sSecondaryCategoryID = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "EbaySecondaryCategory", "tdProducts p inner join tdProductGroups g on p.ProductGroup=g.ProductGroupName", "ProductID=" + lProductID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                if (string.IsNullOrEmpty(sPrimaryCategoryID)) sPrimaryCategoryID = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "EbayPrimaryCategory", "tdProducts p inner join tdProductGroups g on p.ProductGroup=g.ProductGroupName", "ProductID=" + lProductID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (string.IsNullOrEmpty(sSecondaryCategoryID)) sSecondaryCategoryID = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "EbaySecondaryCategory", "tdProducts p inner join tdProductGroups g on p.ProductGroup=g.ProductGroupName", "ProductID=" + lProductID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                }
             return true;
 
@@ -1504,7 +1504,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
         /// <returns>   True if the initialization was successful, False if not. </returns>
         public bool gbInitializeTemplateItem(Sys.Data.ClientInfo oClientInfo, int lTemplateID)
         {
-            string sXML = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "TemplateXml", "tdebayProductTemplates", "TemplateID=" + lTemplateID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+            string sXML = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "TemplateXml", "tdebayProductTemplates", "TemplateID=" + lTemplateID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Without a stored template XML the item falls back to the defaults of an item with no
             // product.
             if (string.IsNullOrEmpty(sXML))
@@ -1545,17 +1545,17 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             if (lProductID != 0)
             {
                 string sSQLWhere = "ProductID=" + lProductID.ToString();
-                sPrimaryCategory = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "EbayPrimaryCategory", "tdProducts p inner join tdProductGroups g on p.ProductGroup=g.ProductGroupName", sSQLWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
-                sSecondaryCategory = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "EbaySecondaryCategory", "tdProducts p inner join tdProductGroups g on p.ProductGroup=g.ProductGroupName", sSQLWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                sPrimaryCategory = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "EbayPrimaryCategory", "tdProducts p inner join tdProductGroups g on p.ProductGroup=g.ProductGroupName", sSQLWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                sSecondaryCategory = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "EbaySecondaryCategory", "tdProducts p inner join tdProductGroups g on p.ProductGroup=g.ProductGroupName", sSQLWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sSQLWhere = Sys.Data.DataTools.gsClauseAnd(sSQLWhere, "Language=" + Sys.Data.DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentLanguage));
-                Sys.Data.FastRecordset rsProdDesc = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "Name1,Name2,DescriptionText", "tdProductDesc", sSQLWhere, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                Sys.Data.FastRecordset rsProdDesc = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "Name1,Name2,DescriptionText", "tdProductDesc", sSQLWhere, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // If no description exists in the current language, the product's own names and
                 // memo text are used instead, with line breaks turned into <br> for the HTML
                 // description.
                 if (rsProdDesc.EOF)
                 {
                     rsProdDesc.Close();
-                    rsProdDesc = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "Name1,Name2,MemoText", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                    rsProdDesc = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "Name1,Name2,MemoText", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!rsProdDesc.EOF)
                     {
                         if (!string.IsNullOrEmpty(rsProdDesc.get_Item(2).sValue))
@@ -1582,7 +1582,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             sSecondaryAttributeParams = string.Empty;
             //die Mengeneinheit aus der DB holen
             //----------------------------------------------------------------------
-            sUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "isnull(SalesUnit,BaseUnit)", "tdProducts", "ProductID=" + lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+            sUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "isnull(SalesUnit,BaseUnit)", "tdProducts", "ProductID=" + lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             //die Mengeneinheit aus der DB holen
             //----------------------------------------------------------------------
 
@@ -1631,7 +1631,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             this.moShipmentConditions = Delivery.goGetDeliveryCollection(oClientInfo, lProductID, lVariantID);
             //die Paypalzahlweise soll immer Standartmaessig eingeschaltet sein (wenn eine EMailEintrag vorhanden ist)
             //----------------------------------------------------------------------
-            sPayPalEMail = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "FiscalYear=0 AND DivisionNr=0 AND PropertyName=" + Sys.Data.DataTools.gsStr2Sql("ebayPayPalEMail"), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+            sPayPalEMail = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "FiscalYear=0 AND DivisionNr=0 AND PropertyName=" + Sys.Data.DataTools.gsStr2Sql("ebayPayPalEMail"), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // PayPal is switched on only when a PayPal address is stored for fiscal year 0 and
             // division 0.
             bPayPal = !string.IsNullOrEmpty(sPayPalEMail);
@@ -1647,7 +1647,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
             //die MwStSatz aus der DB holen
             //----------------------------------------------------------------------
-            int lTaxation = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "Taxation", "tdProducts", "ProductID=" + lProductID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+            int lTaxation = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "Taxation", "tdProducts", "ProductID=" + lProductID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             decimal cTaxRate = Sys.Main.Tax.gcGetTaxRate(oClientInfo, lTaxation, "", System.DateTime.Now);
             sVATPercent = DataTypeFunctions.gsCStr(cTaxRate);
 
@@ -1656,7 +1656,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
             // EAN aus der DB holen
             //----------------------------------------------------------------------
-            sEAN = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ISNULL(p.EANNumber,'')", "tdProducts p ", "p.ProductID="+lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+            sEAN = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ISNULL(p.EANNumber,'')", "tdProducts p ", "p.ProductID="+lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return true;
 
@@ -1680,7 +1680,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             {
                 // Only documents marked for eBay in web shop 1 are taken, in PosID order; the ebay
                 // column also supplies the gallery type.
-                Sys.Data.FastRecordset rsImage = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "DocumentID,ebay", "tdWebShopProductDocuments", "WebShopID=1 AND ebay<>0 AND ProductID=" + lProductID.ToString(), string.Empty, "PosID", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                Sys.Data.FastRecordset rsImage = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "DocumentID,ebay", "tdWebShopProductDocuments", "WebShopID=1 AND ebay<>0 AND ProductID=" + lProductID.ToString(), string.Empty, "PosID", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rsImage.EOF)
                 {
                     Image oImage = new Image();
@@ -1794,7 +1794,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                     cSum += tmpForEach.Fee.Value;
                     // The currency name is looked up only for the first fee kept. If no fee is
                     // kept it stays empty, which the sFeeSumCurrUnit comment describes.
-                    if (string.IsNullOrEmpty(sCurrName)) sCurrName = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CurrencyName", "tdebayCurrencies", "CurrencyID=" + oFee.lCurrencyID.ToString(), string.Empty, Sys.Data.PublicEnums.wfEnumDataSources.eBay);
+                    if (string.IsNullOrEmpty(sCurrName)) sCurrName = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CurrencyName", "tdebayCurrencies", "CurrencyID=" + oFee.lCurrencyID.ToString(), string.Empty, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
             }
             cFeeSum = DataTypeFunctions.gcCCur(cSum);
@@ -1877,7 +1877,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
             // create replacement table
             // ------------
-            rsAttributes = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdattributes","", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+            rsAttributes = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdattributes","", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             sQueryFrom = "tdProducts p LEFT JOIN tdProductDesc pd ON p.ProductID=pd.ProductID AND pd.Language=" + Sys.Data.DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentLanguage);
             sQueryFrom = sQueryFrom + " LEFT JOIN tdProductVariants pv ON pv.ProductID=p.ProductID";
             sQueryFrom = sQueryFrom + " LEFT JOIN tdAttributeValues pav ON pav.EntityID=2000 AND pav.RecordID=p.ProductID";
@@ -1898,7 +1898,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 rsAttributes.MoveNext();
             }
 
-            rsProdInfo = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, oBuilder.sString, sQueryFrom, "p.ProductID=" + lProductID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+            rsProdInfo = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, oBuilder.sString, sQueryFrom, "p.ProductID=" + lProductID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
             // Without a product row the replacement table holds only the picture URLs, so other
@@ -1915,7 +1915,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             if (StringFunctions.InStr(-1, sDesc, "$" + msProductMainPicture + "$", true) > 0)
             {
                 // refresh main picture
-                int lDocumentID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ds.DocumentID", "tdDocumentReferences dr JOIN tdDocuments ds ON ds.DocumentID = dr.DocumentID AND dr.IsMainPicture = -1 JOIN tsDocumentTypes dt ON dt.DocumentType = 'Image' AND dt.DocumentTypeID = ds.DocumentType", "dr.TypeID = 2 AND SystemDoc = 0 AND ISNULL(PrivateDocID, 0) < 1 AND dr.ReferenceID = " + lProductID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                int lDocumentID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ds.DocumentID", "tdDocumentReferences dr JOIN tdDocuments ds ON ds.DocumentID = dr.DocumentID AND dr.IsMainPicture = -1 JOIN tsDocumentTypes dt ON dt.DocumentType = 'Image' AND dt.DocumentTypeID = ds.DocumentType", "dr.TypeID = 2 AND SystemDoc = 0 AND ISNULL(PrivateDocID, 0) < 1 AND dr.ReferenceID = " + lProductID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lDocumentID > 0)
                 {
                     string dummy = "";
@@ -1924,10 +1924,10 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 }
             }
 
-            if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "ProductID", "tdWebShopProductDocuments", "ProductID = " + lProductID, Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner))
-                rsSecDocs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sPictureFromClause, "tdDocuments AS ds INNER JOIN tdDocumentReferences AS dp ON ds.DocumentID = dp.DocumentID AND TypeID = 2 LEFT OUTER JOIN tdWebShopProductDocuments AS wspd ON wspd.DocumentID = dp.DocumentID AND wspd.ProductID = dp.ReferenceID INNER JOIN tsDocumentTypes AS ts ON ts.DocumentTypeID = ds.documentType LEFT JOIN tdDocumentGroups dg ON ds.DocumentGroup = dg.DocumentGroupName", " ISNULL(wspd.WebShopID, 1) = 1 AND ebay <> 0 AND dp.ReferenceID = " + lProductID, "", "PosID, DocumentDesc", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+            if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "ProductID", "tdWebShopProductDocuments", "ProductID = " + lProductID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
+                rsSecDocs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sPictureFromClause, "tdDocuments AS ds INNER JOIN tdDocumentReferences AS dp ON ds.DocumentID = dp.DocumentID AND TypeID = 2 LEFT OUTER JOIN tdWebShopProductDocuments AS wspd ON wspd.DocumentID = dp.DocumentID AND wspd.ProductID = dp.ReferenceID INNER JOIN tsDocumentTypes AS ts ON ts.DocumentTypeID = ds.documentType LEFT JOIN tdDocumentGroups dg ON ds.DocumentGroup = dg.DocumentGroupName", " ISNULL(wspd.WebShopID, 1) = 1 AND ebay <> 0 AND dp.ReferenceID = " + lProductID, "", "PosID, DocumentDesc", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             else
-                rsSecDocs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sPictureFromClause, "tdDocumentReferences dr JOIN tdDocuments ds ON ds.DocumentID = dr.DocumentID AND dr.IsMainPicture <> -1 JOIN tsDocumentTypes dt ON dt.DocumentType = 'Image' AND dt.DocumentTypeID = ds.DocumentType", "dr.TypeID = 2 AND SystemDoc = 0 AND ISNULL(PrivateDocID, 0) < 1 AND dr.ReferenceID = " + lProductID, "", "ds.DocumentPath", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                rsSecDocs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sPictureFromClause, "tdDocumentReferences dr JOIN tdDocuments ds ON ds.DocumentID = dr.DocumentID AND dr.IsMainPicture <> -1 JOIN tsDocumentTypes dt ON dt.DocumentType = 'Image' AND dt.DocumentTypeID = ds.DocumentType", "dr.TypeID = 2 AND SystemDoc = 0 AND ISNULL(PrivateDocID, 0) < 1 AND dr.ReferenceID = " + lProductID, "", "ds.DocumentPath", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             Sys.Data.Recordset tmpWith4 = rsSecDocs;
             while (!tmpWith4.EOF)
             {
@@ -1974,9 +1974,9 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             string sSQLWhere = "InActive=0 AND SiteID=" + lSiteID + " AND ServiceID=" + oBaseCondition.lShippingServiceID;
             // A service that is active for the site is used as it is; this is also the end of the
             // recursion.
-            if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "*", "tdebayShippingServices", sSQLWhere, Sys.Data.PublicEnums.wfEnumDataSources.eBay)) return oBaseCondition;
+            if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "*", "tdebayShippingServices", sSQLWhere, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) return oBaseCondition;
             sSQLWhere = "SiteID=" + lSiteID + " AND ServiceID=" + oBaseCondition.lShippingServiceID;
-            int lNewServiceID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "MappedToServiceID", "tdebayShippingServices", sSQLWhere, 0, Sys.Data.PublicEnums.wfEnumDataSources.eBay);
+            int lNewServiceID = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "MappedToServiceID", "tdebayShippingServices", sSQLWhere, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Without a mapping the original condition is kept even though it is inactive.
             if (lNewServiceID == 0) return oBaseCondition;
             ShipmentCondition oCondition = new ShipmentCondition();
@@ -1985,7 +1985,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             oCondition.lShippingServiceID = lNewServiceID;
             oCondition.sShipmentConditionName = oBaseCondition.sShipmentConditionName;
             sSQLWhere = "SiteID=" + lSiteID + " AND ServiceID=" + lNewServiceID;
-            Sys.Data.Recordset rsShippingService = Sys.Data.DataMethods.grsGetDBRecordsetCache(oClientInfo, "ServiceDesc,Expedited,International,ServiceName", "tdebayShippingServices", sSQLWhere, string.Empty, string.Empty, Sys.Data.PublicEnums.wfEnumDataSources.eBay);
+            Sys.Data.Recordset rsShippingService = Sys.Data.DataMethods.grsGetDBRecordsetCache(oClientInfo, "ServiceDesc,Expedited,International,ServiceName", "tdebayShippingServices", sSQLWhere, string.Empty, string.Empty, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!rsShippingService.EOF)
             {
                 oCondition.sShippingServiceName = rsShippingService.get_Item(3).sValue;
@@ -1994,7 +1994,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 oCondition.bShippingServiceInternational = DataTypeFunctions.gbCBool(rsShippingService.get_Item(2).lValue);
             }
             rsShippingService.Close();
-            oCondition.sShippingLocationDesc = Sys.Data.DataMethods.gsGetDBValueCache(oClientInfo, "LocationDesc", "tdebayShippingLocations", "SiteID=" + lSiteID + " AND LocationName=" + Sys.Data.DataTools.gsStr2Sql(oCondition.sShippingLocationName), string.Empty, Sys.Data.PublicEnums.wfEnumDataSources.eBay);
+            oCondition.sShippingLocationDesc = Sys.Data.DataMethods.gsGetDBValueCache(oClientInfo, "LocationDesc", "tdebayShippingLocations", "SiteID=" + lSiteID + " AND LocationName=" + Sys.Data.DataTools.gsStr2Sql(oCondition.sShippingLocationName), string.Empty, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             //Price
             if (oCondition.sPrice == null & oBaseCondition.sPrice == null)
             {
@@ -2023,7 +2023,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
                 Sys.Data.Recordset rsVar = new Sys.Data.Recordset();
                 int lProductID = oItem.lProductID;
-                string sUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "isnull(SalesUnit,BaseUnit)", "tdProducts", "ProductID=" + lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDBOwner);
+                string sUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "isnull(SalesUnit,BaseUnit)", "tdProducts", "ProductID=" + lProductID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 rsVar = ToolFunctions.grsGetProductVariations(oClientInfo, lProductID);
 

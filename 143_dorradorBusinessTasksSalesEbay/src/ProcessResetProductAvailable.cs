@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
         {
             FastString sbItemList = new FastString();
             Recordset rsAuctions = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdebayAuctions",
-                                           "EbayAuctionID IN (SELECT DISTINCT OrderPosID FROM tdProductPlanning WHERE PlanningType=9)", "", "", PublicEnums.wfEnumDataSources.enUnknown);
+                                           "EbayAuctionID IN (SELECT DISTINCT OrderPosID FROM tdProductPlanning WHERE PlanningType=9)", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Despite its name, bFirst is true once one ID has been written, so IDs are joined as
             // "A;B;C" with no leading separator.
             bool bFirst = false;

@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 if (string.IsNullOrEmpty(sXml)) throw new wfAppException("Keine Vorlage zum Speichern vorhanden!");
                 // The name check runs before any record ID is taken, so a duplicate name uses up
                 // no ID.
-                if (DataMethods.gbDBExists(oClientInfo, "TemplateID", "tdebayProductTemplates", "TemplateDesc=" + DataTools.gsStr2Sql(sDescription), Sys.Data.PublicEnums.wfEnumDataSources.eSQL)) throw new wfAppException("Eine Vorlage mit dieser Bezeichnung existiert bereits!");
+                if (DataMethods.gbDBExists(oClientInfo, "TemplateID", "tdebayProductTemplates", "TemplateDesc=" + DataTools.gsStr2Sql(sDescription), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) throw new wfAppException("Eine Vorlage mit dieser Bezeichnung existiert bereits!");
 
                 var nSiteID = ToolFunctions.glGetCurrentSiteId(oClientInfo);
                 var nID = RecordID.glGetNextRecordID(oClientInfo, "tdebayProductTemplates");

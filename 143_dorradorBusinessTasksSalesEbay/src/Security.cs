@@ -56,7 +56,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             else
                 sType = "ebayRuName_Prd";
 
-            var sRuName = DataMethods.gsGetDBValue(oClientInfo, "PropertyMemo", "tdGeneralPropertiesMemo", "PropertyName=" + DataTools.gsStr2Sql(sType), "", PublicEnums.wfEnumDataSources.eSQL);
+            var sRuName = DataMethods.gsGetDBValue(oClientInfo, "PropertyMemo", "tdGeneralPropertiesMemo", "PropertyName=" + DataTools.gsStr2Sql(sType), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // With no stored name, the literal placeholder is returned so the caller never gets an
             // empty string.

@@ -33,7 +33,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
             // The row for today and this site marks the refresh as done, so later timer events on
             // the same day skip it.
-            if (!DataMethods.gbDBExists(oClientInfo, "UpdateDate", "tdebayTimerUpdate", "UpdateDate=" + DataTools.gsDate2Sql(System.DateTime.Today) + " AND SiteID=" + nSiteID.ToString(), Sys.Data.PublicEnums.wfEnumDataSources.eTopXmlDataCache))
+            if (!DataMethods.gbDBExists(oClientInfo, "UpdateDate", "tdebayTimerUpdate", "UpdateDate=" + DataTools.gsDate2Sql(System.DateTime.Today) + " AND SiteID=" + nSiteID.ToString(), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 Transfers.gbGetAllSiteWideInformation(oClientInfo);
 
@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 var sSQL = "INSERT tdebayTimerUpdate(UpdateDate,SiteID)VALUES($01,$02)";
                 sSQL = StringFunctions.Replace(sSQL, "$01", DataTools.gsDate2Sql(System.DateTime.Today), true);
                 sSQL = StringFunctions.Replace(sSQL, "$02", nSiteID, true);
-                DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.eTopXmlDataCache);
+                DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             Sys.Main.SysLocks.gReleaseSysLock(oClientInfo, "TimerUpdateEbay", nSiteID.ToString());

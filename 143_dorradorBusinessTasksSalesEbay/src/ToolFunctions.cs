@@ -45,7 +45,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             sSql = "INSERT INTO " + msLogTable + "(LogID, UserInitials, ItemID, ItemTitle, NewItemID, MessageText) VALUES (" + lLogID + ", " + oClientInfo.oClientProperties.sCurrentUser.gs2Sql() + ", " + sItemID.gs2Sql() + ", " + sTitle.gs2Sql() + ", " + sNewItemID.gs2Sql() + ", " + sMessage.gs2Sql() + ")";
             try
             {
-                DataMethods2.glDBExecuteNoTrans(oClientInfo, sSql, PublicEnums.wfEnumDataSources.wfOneFile);
+                DataMethods2.glDBExecuteNoTrans(oClientInfo, sSql, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             catch (Exception)
             {
@@ -254,12 +254,12 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             string sDescValue = string.Empty;
             int lSiteId = glGetCurrentSiteId(oClientInfo);
 
-            FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "CurrencyID,CurrencyName", "tdebayCurrencies", "SiteID=" + lSiteId, string.Empty, "CurrencyName", PublicEnums.wfEnumDataSources.wfReadCacheThenDirect);
+            FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "CurrencyID,CurrencyName", "tdebayCurrencies", "SiteID=" + lSiteId, string.Empty, "CurrencyName", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!frs.EOF)
             {
                 // Currencies without a description in tdCurrencies are skipped in both lists, so
                 // descriptions and values stay paired.
-                sDescValue = DataMethods.gsGetDBValue(oClientInfo, "CurrDesc", "tdCurrencies", "CurrUnit=" + frs[1].sValue.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfOneFile);
+                sDescValue = DataMethods.gsGetDBValue(oClientInfo, "CurrDesc", "tdCurrencies", "CurrUnit=" + frs[1].sValue.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!string.IsNullOrEmpty(sDescValue))
                 {
                     sDesc = sDesc + sDescValue + ";";
@@ -282,7 +282,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             sValues = string.Empty;
             int lSiteId = glGetCurrentSiteId(oClientInfo);
 
-            FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "RefundOption ,Description", "tdebayRefunds", "SiteID=" + lSiteId, string.Empty, "Description", PublicEnums.wfEnumDataSources.wfReadCacheThenDirect);
+            FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "RefundOption ,Description", "tdebayRefunds", "SiteID=" + lSiteId, string.Empty, "Description", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!frs.EOF)
             {
                 // The separator is added before every entry except the first, so no trailing ";"
@@ -307,7 +307,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             sValues = string.Empty;
             int lSiteId = glGetCurrentSiteId(oClientInfo);
 
-            FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "ReturnsAcceptedOption,Description", "tdebayReturnsAccepteds", "SiteID=" + lSiteId, string.Empty, "Description", PublicEnums.wfEnumDataSources.wfReadCacheThenDirect);
+            FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "ReturnsAcceptedOption,Description", "tdebayReturnsAccepteds", "SiteID=" + lSiteId, string.Empty, "Description", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!frs.EOF)
             {
                 if (Extensions.bIsNotNullOrEmpty(sDesc))
@@ -330,7 +330,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             sValues = string.Empty;
             int lSiteId = glGetCurrentSiteId(oClientInfo);
 
-            FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "ReturnsWithinOption,Description", "tdebayReturnsWithins ", "SiteID=" + lSiteId, string.Empty, "Description", PublicEnums.wfEnumDataSources.wfReadCacheThenDirect);
+            FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "ReturnsWithinOption,Description", "tdebayReturnsWithins ", "SiteID=" + lSiteId, string.Empty, "Description", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!frs.EOF)
             {
                 if (Extensions.bIsNotNullOrEmpty(sDesc))
@@ -354,7 +354,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             sValues = string.Empty;
             int lSiteId = glGetCurrentSiteId(oClientInfo);
 
-            FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "ShippingCostPaidByOption,Description", "tdebayShippingCostPaidBy ", "SiteID=" + lSiteId, string.Empty, "Description", PublicEnums.wfEnumDataSources.wfReadCacheThenDirect);
+            FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "ShippingCostPaidByOption,Description", "tdebayShippingCostPaidBy ", "SiteID=" + lSiteId, string.Empty, "Description", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!frs.EOF)
             {
                 if (Extensions.bIsNotNullOrEmpty(sDesc))
@@ -392,8 +392,8 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
                 // Only errors of severity Error are added as errors; all other severities become
                 // notifications.
-                if (oError.SeverityCode == SeverityCodeType.Error) oClientInfo.oErrors.bAdd(0, sError + " (" + oError.ErrorCode + ")", "EBAY", PublicEnums.wfEnumErrorTypes.wfError);
-                else oClientInfo.oErrors.bAdd(0, sError + " (" + oError.ErrorCode + ")", "EBAY", PublicEnums.wfEnumErrorTypes.wfNotification);
+                if (oError.SeverityCode == SeverityCodeType.Error) oClientInfo.oErrors.bAdd(0, sError + " (" + oError.ErrorCode + ")", "EBAY", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
+                else oClientInfo.oErrors.bAdd(0, sError + " (" + oError.ErrorCode + ")", "EBAY", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
             }
         }
 
@@ -1075,13 +1075,13 @@ namespace dorrador.BusinessTasks.Sales.Ebay
            
             // Tokens and the invoice text are stored as memo properties, so they are read
             // separately from the "ebay%" properties.
-            oRet.set_Prop("ebayToken", DataMethods.gsGetDBValueCache(oClientInfo, "PropertyMemo", "tdGeneralPropertiesMemo", "PropertyName=" + "ebayToken".gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfOneFile));
-            oRet.set_Prop("ebayOAuthAccessToken", DataMethods.gsGetDBValueCache(oClientInfo, "PropertyMemo", "tdGeneralPropertiesMemo", "PropertyName=" + "ebayOAuthAccessToken".gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfOneFile));
-            oRet.set_Prop("ebayInvoiceMessage", DataMethods.gsGetDBValueCache(oClientInfo, "PropertyMemo", "tdGeneralPropertiesMemo", "PropertyName=" + "ebayInvoiceMessage".gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfOneFile));
+            oRet.set_Prop("ebayToken", DataMethods.gsGetDBValueCache(oClientInfo, "PropertyMemo", "tdGeneralPropertiesMemo", "PropertyName=" + "ebayToken".gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData));
+            oRet.set_Prop("ebayOAuthAccessToken", DataMethods.gsGetDBValueCache(oClientInfo, "PropertyMemo", "tdGeneralPropertiesMemo", "PropertyName=" + "ebayOAuthAccessToken".gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData));
+            oRet.set_Prop("ebayInvoiceMessage", DataMethods.gsGetDBValueCache(oClientInfo, "PropertyMemo", "tdGeneralPropertiesMemo", "PropertyName=" + "ebayInvoiceMessage".gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData));
             
-            oRet.set_Prop("CategoryVersion", DataMethods.gsGetDBValueCache(oClientInfo, "SettingValue", "tsSettings", "Setting=" + "ebayCategoryVersion".gsStr2Sql(), string.Empty, PublicEnums.wfEnumDataSources.wfReadCacheThenDirect));
-            oRet.set_Prop("AttributeVersion", DataMethods.gsGetDBValueCache(oClientInfo, "SettingValue", "tsSettings", "Setting=" + "ebayAttributeVersion".gsStr2Sql(), string.Empty, PublicEnums.wfEnumDataSources.wfReadCacheThenDirect));
-            oRet.set_Prop("AttributeXSLVersion", DataMethods.gsGetDBValueCache(oClientInfo, "SettingValue", "tsSettings", "Setting=" + "ebayAttributesXSLVersion".gsStr2Sql(), string.Empty, PublicEnums.wfEnumDataSources.wfReadCacheThenDirect));
+            oRet.set_Prop("CategoryVersion", DataMethods.gsGetDBValueCache(oClientInfo, "SettingValue", "tsSettings", "Setting=" + "ebayCategoryVersion".gsStr2Sql(), string.Empty, PublicEnums.wfEnumDataSources.wfDataSourceData));
+            oRet.set_Prop("AttributeVersion", DataMethods.gsGetDBValueCache(oClientInfo, "SettingValue", "tsSettings", "Setting=" + "ebayAttributeVersion".gsStr2Sql(), string.Empty, PublicEnums.wfEnumDataSources.wfDataSourceData));
+            oRet.set_Prop("AttributeXSLVersion", DataMethods.gsGetDBValueCache(oClientInfo, "SettingValue", "tsSettings", "Setting=" + "ebayAttributesXSLVersion".gsStr2Sql(), string.Empty, PublicEnums.wfEnumDataSources.wfDataSourceData));
 
             // An empty or "Sandbox" ebayEndPoint selects the sandbox URL and the *_Dev
             // credentials. Any other value selects production and the *_Prd credentials. A fresh
@@ -1115,14 +1115,14 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             // read back from the database.
             Service.goGetOAuthAccessToken(oClientInfo);
 
-            return DataMethods.gsGetDBValue(oClientInfo, "PropertyMemo", "tdGeneralPropertiesMemo", "PropertyName=" + "ebayOAuthAccessToken".gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfOneFile);
+            return DataMethods.gsGetDBValue(oClientInfo, "PropertyMemo", "tdGeneralPropertiesMemo", "PropertyName=" + "ebayOAuthAccessToken".gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         //==============================================================
         public static string gsGetebayToken(ClientInfo oClientInfo)
         //==============================================================
         {
-            return DataMethods.gsGetDBValue(oClientInfo, "PropertyMemo", "tdGeneralPropertiesMemo", "PropertyName=" + "ebayToken".gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfOneFile);
+            return DataMethods.gsGetDBValue(oClientInfo, "PropertyMemo", "tdGeneralPropertiesMemo", "PropertyName=" + "ebayToken".gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         //==============================================================
@@ -1131,7 +1131,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
         {
             // Returns -1 when no site is configured. Callers such as goGetSiteCodeType and
             // msGetErrorLanguage then fall back to the US entries.
-            return DataMethods.gsGetDBValueCache(oClientInfo, "PropertyValue", "tdGeneralProperties", "DivisionNr=0 AND FiscalYear=0 AND PropertyName=" + "ebaySiteId".gsStr2Sql(), "-1", PublicEnums.wfEnumDataSources.wfOneFile).glCInt();
+            return DataMethods.gsGetDBValueCache(oClientInfo, "PropertyValue", "tdGeneralProperties", "DivisionNr=0 AND FiscalYear=0 AND PropertyName=" + "ebaySiteId".gsStr2Sql(), "-1", PublicEnums.wfEnumDataSources.wfDataSourceData).glCInt();
         }
 
         //==============================================================
@@ -1324,7 +1324,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             {
                 // Shipping addresses are identified by the marketplace address ID. An unknown ID
                 // creates a new address; a known one is overwritten.
-                int lCheckAddressId = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdAddresses", "ebayAddressID=" + oShippingAddress.sAddressID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                int lCheckAddressId = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdAddresses", "ebayAddressID=" + oShippingAddress.sAddressID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lCheckAddressId == 0)
                 {
                     lCheckAddressId = mlCreateAddress(oClientInfo, oShippingAddress, string.Empty);
@@ -1349,7 +1349,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
                     string sOldName1 = string.Empty;
                     string sOldCity = string.Empty;
-                    FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "Name1,City,Matchcode", "tdAddresses", "AddressID = " + lCheckAddressId, "", "", PublicEnums.wfEnumDataSources.wfOneFile);
+                    FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "Name1,City,Matchcode", "tdAddresses", "AddressID = " + lCheckAddressId, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     sOldName1 = frs[0].sValue;
                     sOldCity = frs[1].sValue;
                     // If the city is unchanged and the stored Name1 equals either the new name or
@@ -1381,7 +1381,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
                 // Links the shipping address to the main address once; an existing link is not
                 // duplicated.
-                if (!DataMethods.gbDBExists(oClientInfo, "AddressID", "tdDeliveryAddresses", "AddressID=" + lMainAddressID + " AND DeliveryAddressID=" + lCheckAddressId, PublicEnums.wfEnumDataSources.wfOneFile))
+                if (!DataMethods.gbDBExists(oClientInfo, "AddressID", "tdDeliveryAddresses", "AddressID=" + lMainAddressID + " AND DeliveryAddressID=" + lCheckAddressId, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     string sSql = "INSERT tdDeliveryAddresses(AddressID,DeliveryAddressID,LinkType)VALUES($01,$02,0)";
                     sSql = sSql.Replace("$01", lMainAddressID, true);
@@ -1431,7 +1431,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
                 string sOldName1 = string.Empty;
                 string sOldCity = string.Empty;
-                FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "Name1,City,Matchcode", "tdAddresses", "AddressID = " + lAddressID, "", "", PublicEnums.wfEnumDataSources.wfOneFile);
+                FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "Name1,City,Matchcode", "tdAddresses", "AddressID = " + lAddressID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sOldName1 = frs[0].sValue;
                 sOldCity = frs[1].sValue;
                 if (sOldCity == oAddress.sCity && (sOldName1 == oAddress.sName || sOldName1 == oAddress.sCompany))
@@ -1507,26 +1507,26 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 string sAccessFlag = "";
                 string sAdressSource = "";
                 string sMarketingAttribute = "";
-                string sAddressGroup = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "FiscalYear=0 AND DivisionNr=0 AND PropertyName=" + "ebayAddressGroup".gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfOneFile);
+                string sAddressGroup = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "FiscalYear=0 AND DivisionNr=0 AND PropertyName=" + "ebayAddressGroup".gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 int lAddrRepID = 0;
                 int isPrivateAddress = 0;
                 if (sVATID.bIsNotNullOrEmpty())
                 {
-                    lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomerEbayVATID", "tdCountries", "CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                    lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomerEbayVATID", "tdCountries", "CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 else
                 {
-                    lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomerEbay", "tdCountries", "CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                    lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomerEbay", "tdCountries", "CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                     if (lTemplateCustomerID == 0) lTemplateCustomerID = GeneralProperties.glGetGeneralProperty(oClientInfo, "ebayPriceCustomerID", null, 0, 0);
-                if (lTemplateCustomerID == 0) lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DivisionTemplateCustomer", "tdDivisions", "DivisionID=" + oClientInfo.oClientProperties.lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfOneFile);
-                if (lTemplateCustomerID == 0) lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
-                if (lTemplateCustomerID == 0) lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "cg.DefaultCustomer", "tdCountryGroups cg INNER JOIN tdCountries c ON c.CountryGroup=cg.CountryGroupName", "c.CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                if (lTemplateCustomerID == 0) lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DivisionTemplateCustomer", "tdDivisions", "DivisionID=" + oClientInfo.oClientProperties.lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (lTemplateCustomerID == 0) lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (lTemplateCustomerID == 0) lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "cg.DefaultCustomer", "tdCountryGroups cg INNER JOIN tdCountries c ON c.CountryGroup=cg.CountryGroupName", "c.CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lTemplateCustomerID == 0) lTemplateCustomerID = GeneralProperties.glGetGeneralProperty(oClientInfo, "Template_WebShopCustomer", 0, 0, 0);
 
                 if (lTemplateCustomerID > 0)
                 {
-                    Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "a.AccessFlag,a.AdressSource,a.MarketingAttribute,a.AddressGroup,a.AddrRepresentativeID", " tdcustomers AS c INNER JOIN tdAddresses AS a ON c.AddressID = a.AddressID", "CustomerID=" + lTemplateCustomerID, "", "", PublicEnums.wfEnumDataSources.wfOneFile);
+                    Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "a.AccessFlag,a.AdressSource,a.MarketingAttribute,a.AddressGroup,a.AddrRepresentativeID", " tdcustomers AS c INNER JOIN tdAddresses AS a ON c.AddressID = a.AddressID", "CustomerID=" + lTemplateCustomerID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     sAccessFlag = rs["AccessFlag"].sValue;
                     sAdressSource = rs["AdressSource"].sValue;
                     sMarketingAttribute = rs["MarketingAttribute"].sValue;
@@ -1657,16 +1657,16 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 int lTemplateCustomerID;
                 if (sVATID.bIsNotNullOrEmpty())
                 {
-                    lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomerEbayVATID", "tdCountries", "CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                    lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomerEbayVATID", "tdCountries", "CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 else
                 {
-                    lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomerEbay", "tdCountries", "CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                    lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomerEbay", "tdCountries", "CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 if (lTemplateCustomerID == 0) lTemplateCustomerID = GeneralProperties.glGetGeneralProperty(oClientInfo, "ebayPriceCustomerID", null, 0, 0);
-                if (lTemplateCustomerID == 0) lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DivisionTemplateCustomer", "tdDivisions", "DivisionID=" + oClientInfo.oClientProperties.lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfOneFile);
-                if (lTemplateCustomerID == 0) lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
-                if (lTemplateCustomerID == 0) lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "cg.DefaultCustomer", "tdCountryGroups cg INNER JOIN tdCountries c ON c.CountryGroup=cg.CountryGroupName", "c.CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                if (lTemplateCustomerID == 0) lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DivisionTemplateCustomer", "tdDivisions", "DivisionID=" + oClientInfo.oClientProperties.lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (lTemplateCustomerID == 0) lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (lTemplateCustomerID == 0) lTemplateCustomerID = DataMethods.glGetDBValue(oClientInfo, "cg.DefaultCustomer", "tdCountryGroups cg INNER JOIN tdCountries c ON c.CountryGroup=cg.CountryGroupName", "c.CountryID=" + sTemplateCountryID.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lTemplateCustomerID == 0) lTemplateCustomerID = GeneralProperties.glGetGeneralProperty(oClientInfo, "Template_WebShopCustomer", 0, 0, 0);
 
                 // Without any template no customer can be created. The exception is caught below,
@@ -1676,7 +1676,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 // The template customer row is read with all columns and reused as the insert
                 // source. Only the key, number, address, dates, user and VAT fields are
                 // overwritten; every other column is inherited from the template.
-                rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCustomers", "CustomerID=" + lTemplateCustomerID, "", "", PublicEnums.wfEnumDataSources.wfOneFile);
+                rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCustomers", "CustomerID=" + lTemplateCustomerID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (rs.EOF) throw new Exception("Der Vorlagekunde konnte nicht ermittelt werden!");
 
                 lNewCustomerID = RecordID.glGetNextRecordID(oClientInfo, "tdCustomers");
@@ -1701,7 +1701,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 }
                 else if (sVATID.bIsNotNullOrEmpty())
                 {
-                    string sVATCountryID = DataMethods.gsGetDBValue(oClientInfo, "EUVATCountry", "(select left(" + sVATID.gs2Sql() + ", 2) as EUVATCountry) as VAT inner join tdTaxEUCountries AS coun on coun.CountryID = VAT.EUVATCountry", "", "", PublicEnums.wfEnumDataSources.wfOneFile);
+                    string sVATCountryID = DataMethods.gsGetDBValue(oClientInfo, "EUVATCountry", "(select left(" + sVATID.gs2Sql() + ", 2) as EUVATCountry) as VAT inner join tdTaxEUCountries AS coun on coun.CountryID = VAT.EUVATCountry", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sVATCountryID.bIsNotNullOrEmpty())
                     {
                         rs.get_Fields("EUVATNumber").Value = sVATID;
@@ -1735,7 +1735,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 oSb.bAppend("FROM INFORMATION_SCHEMA.COLUMNS ");
                 oSb.bAppend("WHERE TABLE_NAME = 'tdAttributeValues' AND COLUMN_NAME <> 'RecordID' ");
                 oSb.bAppend("FOR XML PATH('')),1,1,'');");
-                sAddrTemplateAdressID = DataMethods.gsGetDBValue(oClientInfo, oSb.sString, "", "", "", PublicEnums.wfEnumDataSources.wfOneFile);
+                sAddrTemplateAdressID = DataMethods.gsGetDBValue(oClientInfo, oSb.sString, "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // Copies the template address's entity-1000 attributes onto the new address,
                 // keeping the new address's RecordID.
                 DataMethods2.glDBUpdate(oClientInfo, "tdAttributeValues", sAddrTemplateAdressID, "(SELECT * FROM tdAttributeValues WHERE RecordID = " + lTemplateAdressID + " AND EntityID = 1000) as a2", "tdAttributeValues.RecordID = " + lAddressID + " AND tdAttributeValues.EntityID = 1000");
@@ -1778,7 +1778,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             bWithProductMatchcodeAddSearch = GeneralProperties.gbGetGeneralProperty(oClientInfo, "ebayWithProductMatchcodeAddSearch", false, 0, 0);
             doFullAdressMemoText = GeneralProperties.gbGetGeneralProperty(oClientInfo, "eBayFullAdressMemoText", false, 0, 0);
 
-            string sOrderNumberForOrder = DataMethods.gsGetDBValue(oClientInfo, "eBayOrderID", "tsTempEbaySoldProducts", "ItemID = " + oItem.oItem.sItemID.gsStr2Sql() + " and TransactionID = " + oItem.sTransactionID.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfOneFile);
+            string sOrderNumberForOrder = DataMethods.gsGetDBValue(oClientInfo, "eBayOrderID", "tsTempEbaySoldProducts", "ItemID = " + oItem.oItem.sItemID.gsStr2Sql() + " and TransactionID = " + oItem.sTransactionID.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Only the first item of an order sets up the order type, customer, delivery address,
             // payment and memo. Later items passed with oOrderFirst reuse that order, and each
@@ -1788,9 +1788,9 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 // Payment condition and order type come from the mapping for the current site and
                 // the payment method used. The order type falls back to the ebayOrderTypeID
                 // property, then to 5.
-                int lPaymentConditionID = DataMethods.glGetDBValue(oClientInfo, "PaymentConditionID", "tdebayPaymentConditions", "SiteID=" + lSiteId + " AND OptionID=" + (int)oItem.oPaymentMethodUsed, 0, PublicEnums.wfEnumDataSources.wfOneFile);
-                int lBelegtypID = DataMethods.glGetDBValue(oClientInfo, "SalesOrderTypeID", "tdebayPaymentConditions", "SiteID=" + lSiteId + " AND OptionID=" + (int)oItem.oPaymentMethodUsed, 0, PublicEnums.wfEnumDataSources.wfOneFile);
-                if (lBelegtypID == 0) lBelegtypID = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "FiscalYear=0 " + " AND DivisionNr=0 " + " AND PropertyName=" + "ebayOrderTypeID".gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                int lPaymentConditionID = DataMethods.glGetDBValue(oClientInfo, "PaymentConditionID", "tdebayPaymentConditions", "SiteID=" + lSiteId + " AND OptionID=" + (int)oItem.oPaymentMethodUsed, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                int lBelegtypID = DataMethods.glGetDBValue(oClientInfo, "SalesOrderTypeID", "tdebayPaymentConditions", "SiteID=" + lSiteId + " AND OptionID=" + (int)oItem.oPaymentMethodUsed, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (lBelegtypID == 0) lBelegtypID = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "FiscalYear=0 " + " AND DivisionNr=0 " + " AND PropertyName=" + "ebayOrderTypeID".gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 oOrder = new SalesOrder();
 
@@ -1799,7 +1799,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 if (!oOrder.gbInitOrderType(oClientInfo, lBelegtypID)) throw new Exception("Belegtyp konnte nicht gesetzt werden!");
                 if (!SalesOrderMethods.gbSetCustomer(oClientInfo, oOrder, lCustomerID)) throw new Exception("Kunde konnte nicht gesetzt werden!");
 
-                int lDeliveryAddresseID = DataMethods.glGetDBValue(oClientInfo, "DefaultShipmentAddress", "tdCustomers", "CustomerID=" + lCustomerID, 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                int lDeliveryAddresseID = DataMethods.glGetDBValue(oClientInfo, "DefaultShipmentAddress", "tdCustomers", "CustomerID=" + lCustomerID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // The marketplace shipping address is written onto the order only when the
                 // customer already has a default shipment address.
                 if (lDeliveryAddresseID > 0)
@@ -1838,16 +1838,16 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             oOrder.oMember.set_Prop("OrderSource", (object)sOrderSource);
 
             // Versandservice finden
-            int lShipmentServiceId = DataMethods.glGetDBValue(oClientInfo, "ServiceID", "tdebayShippingServices", "SiteID=" + lSiteId + " AND ServiceName=" + oItem.sSelectedShippingService.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfReadCacheThenDirect);
+            int lShipmentServiceId = DataMethods.glGetDBValue(oClientInfo, "ServiceID", "tdebayShippingServices", "SiteID=" + lSiteId + " AND ServiceName=" + oItem.sSelectedShippingService.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // If the shipping service is not found for the current site, the first service with
             // that name on any site is used.
             if (lShipmentServiceId == 0)
             {
-                lShipmentServiceId = DataMethods.glGetDBValue(oClientInfo, "Top 1 ServiceID", "tdebayShippingServices", "ServiceName=" + oItem.sSelectedShippingService.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfReadCacheThenDirect);
+                lShipmentServiceId = DataMethods.glGetDBValue(oClientInfo, "Top 1 ServiceID", "tdebayShippingServices", "ServiceName=" + oItem.sSelectedShippingService.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             // Versandart finden
-            string sShipmentCond = DataMethods.gsGetDBValue(oClientInfo, "ShipmentConditionName", "tdebayShipmentConditions", "SiteID=" + lSiteId + " AND ShippingServiceID=" + lShipmentServiceId, "", PublicEnums.wfEnumDataSources.wfOneFile);
+            string sShipmentCond = DataMethods.gsGetDBValue(oClientInfo, "ShipmentConditionName", "tdebayShipmentConditions", "SiteID=" + lSiteId + " AND ShippingServiceID=" + lShipmentServiceId, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             oOrder.oMember.set_Prop("ShipmentCondition", (object)sShipmentCond);
 
             // Position anfügen
@@ -1865,7 +1865,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             // A known auction supplies the product, unit, reservation and planning data. For
             // variations, the variant ID is the part of the SKU after the first "/", as built in
             // grsGetProductVariations ("ProductNumber/VariantID").
-            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdEbayAuctions", "ItemID=" + oItem.oItem.sItemID.gsStr2Sql(), "", "", PublicEnums.wfEnumDataSources.wfOneFile);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdEbayAuctions", "ItemID=" + oItem.oItem.sItemID.gsStr2Sql(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!rs.EOF)
             {
                 lProductID = rs["ProductID"].lValue;
@@ -1893,21 +1893,21 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 // the variation SKU and then with the item SKU.
                 if (lProductID == 0 && sVariantSKUAttributeName.bIsNotNullOrEmpty() && lVariantID == 0)
                 {
-                    lVariantID = DataMethods.glGetDBValue(oClientInfo, "VariantID", "tdProductVariants INNER JOIN tdAttributeValues ON tdAttributeValues.RecordID = tdProductVariants.VariantID", "tdAttributeValues.EntityID = 2200 AND tdAttributeValues.Attr_" + sVariantSKUAttributeName + " like " + oItem.oVariation.SKU.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
-                    lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProductVariants INNER JOIN tdAttributeValues ON tdAttributeValues.RecordID = tdProductVariants.VariantID", "tdAttributeValues.EntityID = 2200 AND tdAttributeValues.Attr_" + sVariantSKUAttributeName + " like " + oItem.oVariation.SKU.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                    lVariantID = DataMethods.glGetDBValue(oClientInfo, "VariantID", "tdProductVariants INNER JOIN tdAttributeValues ON tdAttributeValues.RecordID = tdProductVariants.VariantID", "tdAttributeValues.EntityID = 2200 AND tdAttributeValues.Attr_" + sVariantSKUAttributeName + " like " + oItem.oVariation.SKU.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProductVariants INNER JOIN tdAttributeValues ON tdAttributeValues.RecordID = tdProductVariants.VariantID", "tdAttributeValues.EntityID = 2200 AND tdAttributeValues.Attr_" + sVariantSKUAttributeName + " like " + oItem.oVariation.SKU.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
             }
             if (lProductID == 0 && sVariantSKUAttributeName.bIsNotNullOrEmpty() && lVariantID == 0)
             {
-                lVariantID = DataMethods.glGetDBValue(oClientInfo, "VariantID", "tdProductVariants INNER JOIN tdAttributeValues ON tdAttributeValues.RecordID = tdProductVariants.VariantID", "tdAttributeValues.EntityID = 2200 AND tdAttributeValues.Attr_" + sVariantSKUAttributeName + " like " + oItem.oItem.sSKU.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
-                lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProductVariants INNER JOIN tdAttributeValues ON tdAttributeValues.RecordID = tdProductVariants.VariantID", "tdAttributeValues.EntityID = 2200 AND tdAttributeValues.Attr_" + sVariantSKUAttributeName + " like " + oItem.oItem.sSKU.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                lVariantID = DataMethods.glGetDBValue(oClientInfo, "VariantID", "tdProductVariants INNER JOIN tdAttributeValues ON tdAttributeValues.RecordID = tdProductVariants.VariantID", "tdAttributeValues.EntityID = 2200 AND tdAttributeValues.Attr_" + sVariantSKUAttributeName + " like " + oItem.oItem.sSKU.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProductVariants INNER JOIN tdAttributeValues ON tdAttributeValues.RecordID = tdProductVariants.VariantID", "tdAttributeValues.EntityID = 2200 AND tdAttributeValues.Attr_" + sVariantSKUAttributeName + " like " + oItem.oItem.sSKU.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             // Fallbacks 2 and 3: match the item ID against the product's MatchcodeAdd, or the SKU
             // against the product number. A hit here resets the variant, unit, reservation and
             // planning data, because those belong only to a matched auction.
             if (lProductID == 0 & bWithProductMatchcodeAddSearch)
             {
-                Recordset rsArt = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "MatchcodeAdd LIKE " + oItem.oItem.sItemID.gsStr2Sql(), "", "", PublicEnums.wfEnumDataSources.wfOneFile);
+                Recordset rsArt = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "MatchcodeAdd LIKE " + oItem.oItem.sItemID.gsStr2Sql(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!rsArt.EOF)
                 {
                     lProductID = rsArt["ProductID"].lValue;
@@ -1923,10 +1923,10 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 Recordset rsArt;
                 if (oItem.oVariation != null)
                 {
-                    rsArt = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "ProductNumber like " + oItem.oItem.sSKU.gsStr2Sql() + " or ProductNumber like " + oItem.oVariation.SKU.gsStr2Sql(), "", "", PublicEnums.wfEnumDataSources.wfOneFile);
+                    rsArt = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "ProductNumber like " + oItem.oItem.sSKU.gsStr2Sql() + " or ProductNumber like " + oItem.oVariation.SKU.gsStr2Sql(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 } else
                 {
-                    rsArt = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "ProductNumber like " + oItem.oItem.sSKU.gsStr2Sql(), "", "", PublicEnums.wfEnumDataSources.wfOneFile);
+                    rsArt = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "ProductNumber like " + oItem.oItem.sSKU.gsStr2Sql(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 if (!rsArt.EOF)
                 {
@@ -1942,29 +1942,29 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             // built and an exception is thrown.
             if (lProductID == 0)
             {
-                lProductID = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "FiscalYear=0 AND DivisionNr=0 AND PropertyName=" + "Sales_ManualPosProduct".gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                lProductID = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "FiscalYear=0 AND DivisionNr=0 AND PropertyName=" + "Sales_ManualPosProduct".gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lProductID == 0) throw new Exception("Es wurde kein Standardartikel in den Grundlagen hinterlegt!");
             }
 
             // Prices are converted into the customer's currency when it differs from the
             // transaction currency.
-            string sTargetCurrency = DataMethods.gsGetDBValue(oClientInfo, "CurrencyUnit", "tdCustomers", "CustomerID=" + lCustomerID, "", PublicEnums.wfEnumDataSources.wfOneFile);
+            string sTargetCurrency = DataMethods.gsGetDBValue(oClientInfo, "CurrencyUnit", "tdCustomers", "CustomerID=" + lCustomerID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (!mbAddPosition(oClientInfo, ref oOrder, lProductID, lVariantID, oItem.oItem.sTitle, oItem.oItem.sSubTitle, oItem.cTransactionPrice, oItem.sTransactionPriceCurrency, sTargetCurrency, oItem.lQuantityPurchased, oItem.oItem.sDescription, sReserUnit, lReservationPosID, sVariantInfo, oItem.oItem.sItemID)) throw new Exception("Position konnte nicht gesetzt werden!");
 
             // The shipping product comes from the shipment condition, then from
             // ebayStandardShipmentProductID, then from the manual-position product.
-            int lShipmentProdId = DataMethods.glGetDBValue(oClientInfo, "ShipmentCondProductID", "tdShipmentConditions", "ShipmentCondName=" + sShipmentCond.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
+            int lShipmentProdId = DataMethods.glGetDBValue(oClientInfo, "ShipmentCondProductID", "tdShipmentConditions", "ShipmentCondName=" + sShipmentCond.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lShipmentProdId == 0) lShipmentProdId = GeneralProperties.glGetGeneralProperty(oClientInfo, "ebayStandardShipmentProductID", 0, 0, 0);
             if (lShipmentProdId == 0)
             {
-                lShipmentProdId = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "FiscalYear=0 AND DivisionNr=0 AND PropertyName=" + "Sales_ManualPosProduct".gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                lShipmentProdId = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "FiscalYear=0 AND DivisionNr=0 AND PropertyName=" + "Sales_ManualPosProduct".gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lShipmentProdId == 0) throw new Exception("Es wurde kein Standardartikel in den Grundlagen hinterlegt!");
             }
 
-            string sShipmentCountryname = DataMethods.gsGetDBValue(oClientInfo, "ShippingLocationName", "tdebayShipmentConditions", "SiteID=" + lSiteId + " AND ShippingServiceID=" + lShipmentServiceId, "", PublicEnums.wfEnumDataSources.wfOneFile);
+            string sShipmentCountryname = DataMethods.gsGetDBValue(oClientInfo, "ShippingLocationName", "tdebayShipmentConditions", "SiteID=" + lSiteId + " AND ShippingServiceID=" + lShipmentServiceId, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The purchase cost of shipping is looked up before the shipment condition is checked
             // for emptiness. It is stored as the valuation price of the shipping position.
             decimal cShipmentCost = Delivery.gsGetDeliveryPurchaseCosts(oClientInfo, sShipmentCond, sShipmentCountryname, lProductID, lVariantID).gcCCur();
@@ -2302,7 +2302,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                         // If the match text is not a number, lAddressID stays 0. The address
                         // update and return still happen, and the customer ID is 0.
                         if (int.TryParse(sActionText,out lAddressID))
-                        lCustomerID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" + lAddressID, 0, PublicEnums.wfEnumDataSources.wfOneFile);
+                        lCustomerID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdCustomers", "AddressID=" + lAddressID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         mbUpdateAddress(oClientInfo, lAddressID, oAddress, sEmail, sFirstName, sLastname, sEbayUserName);
                         return lCustomerID;
                     }                   
@@ -2375,7 +2375,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             // eBayAddVariations), are excluded.
             string sWhere = "pv.productid = " + lProductID + "  And pv.IsExpired = 0 AND tsTempGeneral.MainID is null ";
             oQP.AddParamString("UserInitials", sUser);
-            rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, sVals, sFrom, sWhere, oQP, "", "", PublicEnums.wfEnumDataSources.wfOneFile);
+            rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, sVals, sFrom, sWhere, oQP, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             return rs;
         }
 

@@ -479,7 +479,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                         " AND TransactionID=" + DataTools.gsStr2Sql(oTransactionType.TransactionID),
                         "",
                         "",
-                        PublicEnums.wfEnumDataSources.wfDataModule);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (oFrsCheckPaid.EOF == false)
                     {

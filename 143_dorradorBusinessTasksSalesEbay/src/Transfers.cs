@@ -61,7 +61,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 // Each section deletes the site's rows only after its own call has succeeded, then
                 // re-inserts them. An early return leaves the later sections holding the data from
                 // the previous run.
-                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayCurrencies, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDefault);
+                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayCurrencies, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDataSourceData);
 
                 if (oRes.CurrencyDetails != null)
                 {
@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                         sInsert = sInsert.Replace("$02", (int)oCurrencyDetail.Currency,                                                                true);
                         sInsert = sInsert.Replace("$03", DataTools.gsStr2Sql(Enum.GetName(typeof(CurrencyCodeType), oCurrencyDetail.Currency)),        true);
 
-                        DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault);
+                        DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData);
                     }
                 }
 
@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                     return false;
                 }
 
-                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayPaymentOptions, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDefault);
+                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayPaymentOptions, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDataSourceData);
 
                 // SiteDefaults is dereferenced without a null check, so a response without it
                 // throws and makes the whole method return false.
@@ -119,7 +119,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                         sInsert = sInsert.Replace("$02", (int)oPayOption,                                               true);
                         sInsert = sInsert.Replace("$03", DataTools.gsStr2Sql(oPayOption.ToString()), true);
 
-                        DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault);
+                        DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData);
                     }
 
                     // try to insert option "CreditCard", might already exist
@@ -133,7 +133,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                         sInsert = sInsert.Replace("$02", (int)BuyerPaymentMethodCodeType.CreditCard,                    true);
                         sInsert = sInsert.Replace("$03", DataTools.gsStr2Sql(BuyerPaymentMethodCodeType.CreditCard.ToString()), true);
 
-                        DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault);
+                        DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData);
                     }
                     catch
                     {
@@ -151,7 +151,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                     return false;
                 }
 
-                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayShippingLocations, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDefault);
+                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayShippingLocations, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDataSourceData);
 
                 if (oRes.ShippingLocationDetails != null)
                 {
@@ -165,7 +165,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                         sInsert = sInsert.Replace("$02", DataTools.gsStr2Sql(DataTypeFunctions.gsCStr(oShippingLocation.ShippingLocation)), true);
                         sInsert = sInsert.Replace("$03", DataTools.gsStr2Sql(oShippingLocation.Description),        true);
 
-                        DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault);
+                        DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData);
                     }
                 }
 
@@ -181,7 +181,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                     return false;
                 }
 
-                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayShippingServices, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDefault);
+                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayShippingServices, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDataSourceData);
 
                 if (oRes.ShippingServiceDetails != null)
                 {
@@ -259,7 +259,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                                 sInsert = sInsert.Replace("$09", 0,                                                               true);
                         }
 
-                        DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault);
+                        DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData);
                     }
                 }
 
@@ -275,7 +275,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 }
 
 
-                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayUrls, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDefault);
+                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayUrls, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDataSourceData);
 
                 if (oRes.URLDetails != null)
                 {
@@ -295,7 +295,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                             sInsert = sInsert.Replace("$02", DataTools.gsStr2Sql(DataTypeFunctions.gsCStr(oURLDetail.URLType)),          true);
                             sInsert = sInsert.Replace("$03", DataTools.gsStr2Sql(oURLDetail.URL),                                         true);
 
-                            DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault);
+                            DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData);
                         }
                     }
                 }
@@ -313,10 +313,10 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
                 // All four return-policy tables are cleared together, before the null check. A
                 // response without ReturnPolicyDetails leaves them empty.
-                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayRefunds,              "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDefault);
-                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayReturnsAccepteds,     "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDefault);
-                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayReturnsWithins,       "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDefault);
-                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayShippingCostPaidBy,   "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDefault);
+                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayRefunds,              "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDataSourceData);
+                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayReturnsAccepteds,     "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDataSourceData);
+                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayReturnsWithins,       "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDataSourceData);
+                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayShippingCostPaidBy,   "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDataSourceData);
 
                 if (oRes.ReturnPolicyDetails != null)
                 {
@@ -333,7 +333,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                             sInsert = sInsert.Replace("$02", DataTools.gsStr2Sql(oRefund.RefundOption),                            true);
                             sInsert = sInsert.Replace("$03", DataTools.gsStr2Sql(oRefund.Description),                             true);
 
-                            DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault);
+                            DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData);
                         }
                     }
 
@@ -350,7 +350,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                             sInsert = sInsert.Replace("$02", DataTools.gsStr2Sql(oReturnAccepted.ReturnsAcceptedOption),          true);
                             sInsert = sInsert.Replace("$03", DataTools.gsStr2Sql(oReturnAccepted.Description),                     true);
 
-                            DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault);
+                            DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData);
                         }
                     }
 
@@ -367,7 +367,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                             sInsert = sInsert.Replace("$02", DataTools.gsStr2Sql(oReturnsWithin.ReturnsWithinOption),              true);
                             sInsert = sInsert.Replace("$03", DataTools.gsStr2Sql(oReturnsWithin.Description),                      true);
 
-                            DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault);
+                            DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData);
                         }
                     }
 
@@ -384,7 +384,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                             sInsert = sInsert.Replace("$02", DataTools.gsStr2Sql(oShippingCostPaidBy.ShippingCostPaidByOption),    true);
                             sInsert = sInsert.Replace("$03", DataTools.gsStr2Sql(oShippingCostPaidBy.Description),                 true);
 
-                            DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault);
+                            DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData);
                         }
                     }
 
@@ -422,7 +422,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                                                     "tsSettings", 
                                                     "Setting=" + DataTools.gsStr2Sql("ebayCategoryVersion" + slCurrentSiteId.ToString()),
                                                     string.Empty,
-                                                    wfEnumDataSources.wfDefault);
+                                                    wfEnumDataSources.wfDataSourceData);
         }
 
 
@@ -443,9 +443,9 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             sInsert = sInsert.Replace("$01", DataTools.gsStr2Sql("ebayCategoryVersion" + slCurrentSiteId.ToString()),                true);
             sInsert = sInsert.Replace("$02", DataTools.gsStr2Sql(sVersionID),                                                   true);
 
-            DataMethods2.glDBDelete(oClientInfo, TableNames.tsSettings, "Setting=" + DataTools.gsStr2Sql("ebayCategoryVersion" + slCurrentSiteId.ToString()), wfEnumDataSources.wfDefault);
+            DataMethods2.glDBDelete(oClientInfo, TableNames.tsSettings, "Setting=" + DataTools.gsStr2Sql("ebayCategoryVersion" + slCurrentSiteId.ToString()), wfEnumDataSources.wfDataSourceData);
 
-            if (DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault) == 1)
+            if (DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData) == 1)
                 return true;
             else
                 return false;
@@ -466,7 +466,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                                                     "tsSettings",
                                                     "Setting=" + DataTools.gsStr2Sql("ebayAttributeVersion" + slCurrentSiteId.ToString()),
                                                     string.Empty,
-                                                    wfEnumDataSources.wfDefault);
+                                                    wfEnumDataSources.wfDataSourceData);
         }
 
 
@@ -484,9 +484,9 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             sInsert = sInsert.Replace("$01", DataTools.gsStr2Sql("ebayAttributeVersion" + slCurrentSiteId.ToString()),            true);
             sInsert = sInsert.Replace("$02", DataTools.gsStr2Sql(sVersionID),                                                   true);
 
-            DataMethods2.glDBDelete(oClientInfo, TableNames.tsSettings, "Setting=" + DataTools.gsStr2Sql("ebayAttributeVersion" + slCurrentSiteId.ToString()), wfEnumDataSources.wfDefault);
+            DataMethods2.glDBDelete(oClientInfo, TableNames.tsSettings, "Setting=" + DataTools.gsStr2Sql("ebayAttributeVersion" + slCurrentSiteId.ToString()), wfEnumDataSources.wfDataSourceData);
 
-            if (DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault) == 1)
+            if (DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData) == 1)
                 return true;
             else
                 return false;
@@ -717,7 +717,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
                 // Listing-duration tables are reloaded on every run, whatever the category
                 // version.
-                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayListingDurationTypes, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDefault);
+                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayListingDurationTypes, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDataSourceData);
 
                 if (oRes.SiteDefaults.ListingDuration != null)
                 {
@@ -732,13 +732,13 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                                                                           true);
                         sInsert = sInsert.Replace("$03", oListingDuration.Value,                                                    true);
 
-                        DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault);
+                        DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData);
                     }
                 }
 
 
                 // Insert the listing durations
-                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayListingDurationSets, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDefault);
+                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayListingDurationSets, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDataSourceData);
 
                 // FeatureDefinitions.ListingDurations is dereferenced without null checks.
                 if (oRes.FeatureDefinitions.ListingDurations.ListingDuration != null)
@@ -756,7 +756,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                             sInsert = sInsert.Replace("$02", oListingDuration.durationSetID,                                      true);
                             sInsert = sInsert.Replace("$03", DataTools.gsStr2Sql(sDuration),                                      true);
 
-                            DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault);
+                            DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData);
                         }
                     }
                 }
@@ -765,7 +765,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 
                 
                 // Insert the listing durations per category
-                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayListingDurationCategories, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDefault);
+                DataMethods2.glDBDelete(oClientInfo, TableNames.tdebayListingDurationCategories, "SiteID=" + slSiteID.ToString(), wfEnumDataSources.wfDataSourceData);
 
                 if (oRes.Category != null)
                 {
@@ -782,7 +782,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                                                                             TableNames.tdebayListingDurationCategories,
                                                                             "SiteID=" + slSiteID.ToString() + 
                                                                             " AND CategoryID=" + DataTools.gsStr2Sql(oElement.CategoryID),
-                                                                            wfEnumDataSources.wfDefault))
+                                                                            wfEnumDataSources.wfDataSourceData))
                                 {
                                     QueryParams oParams = new QueryParams();
 
@@ -808,7 +808,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                                     }
 
 
-                                    DataMethods2.glDBExecutePQ(oClientInfo, sInsert, oParams, wfEnumDataSources.wfDefault);
+                                    DataMethods2.glDBExecutePQ(oClientInfo, sInsert, oParams, wfEnumDataSources.wfDataSourceData);
                                 }
                             }
                         }
@@ -847,7 +847,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                                                     "tsSettings",
                                                     "Setting=" + DataTools.gsStr2Sql("ebayAttributesXSLVersion" + slCurrentSiteId.ToString()),
                                                     string.Empty,
-                                                    wfEnumDataSources.wfDefault);
+                                                    wfEnumDataSources.wfDataSourceData);
         }
 
 
@@ -864,9 +864,9 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             sInsert = sInsert.Replace("$01", DataTools.gsStr2Sql("ebayAttributesXSLVersion" + slCurrentSiteId.ToString()), true);
             sInsert = sInsert.Replace("$02", DataTools.gsStr2Sql(sVersionID),                                               true);
 
-            DataMethods2.glDBDelete(oClientInfo, TableNames.tsSettings, "Setting=" + DataTools.gsStr2Sql("ebayAttributesXSLVersion" + slCurrentSiteId.ToString()), wfEnumDataSources.wfDefault);
+            DataMethods2.glDBDelete(oClientInfo, TableNames.tsSettings, "Setting=" + DataTools.gsStr2Sql("ebayAttributesXSLVersion" + slCurrentSiteId.ToString()), wfEnumDataSources.wfDataSourceData);
 
-            if (DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDefault) == 1)
+            if (DataMethods2.glDBExecute(oClientInfo, sInsert, wfEnumDataSources.wfDataSourceData) == 1)
                 return true;
             else
                 return false;

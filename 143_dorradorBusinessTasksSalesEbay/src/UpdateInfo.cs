@@ -29,7 +29,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 if (lVersion == 0)
                 {
 
-                    Recordset rsTemp = DataMethods.grsGetDBRecordset(oClientInfo, "ItemID", "tdebayAuctions", "EbayAuctionID=0", "", "", PublicEnums.wfEnumDataSources.wfEnumSqlDataSource);
+                    Recordset rsTemp = DataMethods.grsGetDBRecordset(oClientInfo, "ItemID", "tdebayAuctions", "EbayAuctionID=0", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!rsTemp.EOF)
                     {
                         int lEbayAuctionID = RecordID.glGetNextRecordID(oClientInfo, "tdebayAuctions");

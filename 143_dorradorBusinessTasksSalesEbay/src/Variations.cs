@@ -119,7 +119,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 rsV = DataMethods.grsGetDBRecordset(oClientInfo, "DimensionName as SetName,ValueDesc as SetValue",
                                                     "tdDimensionCombinations as dc inner join tdDimensionValues AS dv on dc.DimensionValueID = dv.ValueID INNER JOIN tdDimensions as d ON d.DimensionID = dv.DimensionID ",
                                                      $"dc.variantid in (Select ID2 from tsTempGeneral where TempType = 'eBayAddVariations' and UserInitials = {oClientInfo.oClientProperties.sCurrentUser.gs2Sql()})",
-                                                     "DimensionName, OrderIndex, ValueDesc", "", PublicEnums.wfEnumDataSources.wfEnumSqlDataSource);
+                                                     "DimensionName, OrderIndex, ValueDesc", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             else
             {
@@ -127,7 +127,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                                                           $"As dc ON dc.DimensionID = d.dimensionid  WHERE VariantID = {lVariantID.ToString()} GROUP BY d.DimensionName");
                 rsV = DataMethods.grsGetDBRecordset(oClientInfo, "DimensionName as SetName,ValueDesc as SetValue", "tdDimensionCombinations as dc inner join tdDimensionValues AS dv on " +
                                                     "dc.DimensionValueID = dv.ValueID INNER JOIN tdDimensions as d ON d.DimensionID = dv.DimensionID ", $"dc.variantid = {lVariantID.ToString()}",
-                                                    "DimensionName, OrderIndex, ValueDesc", "", PublicEnums.wfEnumDataSources.wfEnumSqlDataSource );
+                                                    "DimensionName, OrderIndex, ValueDesc", "", PublicEnums.wfEnumDataSources.wfDataSourceData );
             }
 
             // One entry per distinct dimension name. The value array of each is sized to the full

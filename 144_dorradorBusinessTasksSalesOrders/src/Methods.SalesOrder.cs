@@ -50,7 +50,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				foreach (SalesOrderPayment oSalesOrderPayment in oSalesOrder.Payments)
 				{
 					sBankAccountCheck = oSalesOrderPayment.oMember.get_sProp("CollectionType");
-					if (DataMethods.gbGetDBValue(oClientInfo, "HasBankAccount", "tdCollectionTypes", "CollectionTypeID=" + DataTools.gsStr2Sql(sBankAccountCheck), false, PublicEnums.wfEnumDataSources.wfAnyData))
+					if (DataMethods.gbGetDBValue(oClientInfo, "HasBankAccount", "tdCollectionTypes", "CollectionTypeID=" + DataTools.gsStr2Sql(sBankAccountCheck), false, PublicEnums.wfEnumDataSources.wfDataSourceData))
 					{
 						if (oSalesOrderPayment.oMember.get_lProp("BankDataID") == 0)
 						{
@@ -63,7 +63,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 							if (oSalesOrder.oMember.get_lProp("InvoiceTo") != 0)
 								lRecipientID = oSalesOrder.oMember.get_lProp("InvoiceTo");
 
-							oSalesOrderPayment.oMember.set_Prop("BankDataID", DataMethods.glGetDBValue(oClientInfo, "BankDataID", "tdBankData", "CustomerID=" + lRecipientID + " ORDER BY DefaultBank", 0, PublicEnums.wfEnumDataSources.wfAnyData));
+							oSalesOrderPayment.oMember.set_Prop("BankDataID", DataMethods.glGetDBValue(oClientInfo, "BankDataID", "tdBankData", "CustomerID=" + lRecipientID + " ORDER BY DefaultBank", 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
 
 							if (oSalesOrderPayment.oMember.get_lProp("BankDataID") == 0)
 							{
@@ -505,7 +505,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 		private static bool mbCheckCharges(ClientInfo oClientInfo, SalesOrder oSalesOrder, SalesOrderPos oPos)
 		{
 			int lProductID = oPos.oMember.get_lProp("ProductID");
-			if (!DataMethods.gbDBExists(oClientInfo, "d.DimensionID", "tdProductDimensions pd inner join tdDimensions d on pd.DimensionID=d.DimensionID", "d.DimensionType=3 AND pd.ProductID=" + lProductID, PublicEnums.wfEnumDataSources.wfAnyData))
+			if (!DataMethods.gbDBExists(oClientInfo, "d.DimensionID", "tdProductDimensions pd inner join tdDimensions d on pd.DimensionID=d.DimensionID", "d.DimensionType=3 AND pd.ProductID=" + lProductID, PublicEnums.wfEnumDataSources.wfDataSourceData))
 			{
 				//Kombination keine Chargen-Kombination
 				return true;
@@ -525,7 +525,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 					"tdDimensionCombinations dc " +
 						" INNER JOIN tdDimensions d ON dc.DimensionID=d.DimensionID " +
 						" INNER JOIN tdCharges c ON dc.DimensionValueID=c.ChargeID ",
-					"dc.VariantID=" + lVariantID + " AND d.DimensionType=3 AND c.DeliveryLock=-1", "", "", PublicEnums.wfEnumDataSources.wfAnyData);
+					"dc.VariantID=" + lVariantID + " AND d.DimensionType=3 AND c.DeliveryLock=-1", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (!oRS.EOF)
 				{
 					bChargeLocked = true;

@@ -39,7 +39,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
         public bool bInit(int lOrderID)
         {
-            Recordset rs = DataMethods.grsGetDBRecordset(moClientInfo, "OrderState,ManualOrderState,ApprovalLevelID,ApprovalText", "tdSalesOrders", "OrderID=" + lOrderID, "", "", wfEnumDataSources.wfConnectionRemoteASP);
+            Recordset rs = DataMethods.grsGetDBRecordset(moClientInfo, "OrderState,ManualOrderState,ApprovalLevelID,ApprovalText", "tdSalesOrders", "OrderID=" + lOrderID, "", "", wfEnumDataSources.wfDataSourceData);
             // Returns false and leaves every field unchanged when the order row does not exist.
             if (rs.EOF)
                 return false;
@@ -90,8 +90,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
         public bool bWriteIfNew(PublicEnums.wfEnumOrderStateLogTypes lActionType)
         {
-            int lID = DataMethods.glGetDBValue(moClientInfo, "MAX(LogID)", "tdOrderStateLog", "AreaID=" + 0 + " AND OrderID=" + lOrderID, 0, wfEnumDataSources.wfConnectionRemoteASP);
-            Recordset rs = DataMethods.grsGetDBRecordset(moClientInfo, "UserName,LogDate,ActionType,ManualOrderState", "tdOrderStateLog", "LogID=" + lID, "", "", wfEnumDataSources.wfConnectionRemoteASP);
+            int lID = DataMethods.glGetDBValue(moClientInfo, "MAX(LogID)", "tdOrderStateLog", "AreaID=" + 0 + " AND OrderID=" + lOrderID, 0, wfEnumDataSources.wfDataSourceData);
+            Recordset rs = DataMethods.grsGetDBRecordset(moClientInfo, "UserName,LogDate,ActionType,ManualOrderState", "tdOrderStateLog", "LogID=" + lID, "", "", wfEnumDataSources.wfDataSourceData);
             if (!rs.EOF)
             {
                 // A differing ManualOrderState always forces a new entry, whatever the user, day

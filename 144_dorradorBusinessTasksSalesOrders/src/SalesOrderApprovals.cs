@@ -69,11 +69,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			if (lLevelID == 0)
 				cLimit = -1;
 			else
-				cLimit = DataMethods.gcGetDBValue(oClientInfo, "OrderValue", "tdOrderApprovalLevels", "LevelID=" + lLevelID, 0, wfEnumDataSources.wfDataSourceClient);
+				cLimit = DataMethods.gcGetDBValue(oClientInfo, "OrderValue", "tdOrderApprovalLevels", "LevelID=" + lLevelID, 0, wfEnumDataSources.wfDataSourceData);
 
 			// Sorting by OrderValue makes the first row the lowest active level above the current
 			// level's threshold. Levels are walked in ascending value, never by LevelID.
-			rs = DataMethods.grsGetDBRecordset(oClientInfo, "LevelID,OrderValue", "tdOrderApprovalLevels", "ApprovalID=" + oOrder.oMember.get_lProp("ApprovalID", 0) + " AND InActive=0 AND OrderValue>" + Sys.Tools.DataTypeFunctions.Str(cLimit), "", "OrderValue", wfEnumDataSources.wfDataSourceClient);
+			rs = DataMethods.grsGetDBRecordset(oClientInfo, "LevelID,OrderValue", "tdOrderApprovalLevels", "ApprovalID=" + oOrder.oMember.get_lProp("ApprovalID", 0) + " AND InActive=0 AND OrderValue>" + Sys.Tools.DataTypeFunctions.Str(cLimit), "", "OrderValue", wfEnumDataSources.wfDataSourceData);
 			if (rs.EOF) return 0;
 			// The order only needs the next level if its net value reaches that level's threshold.
 			// Example: next level at 5000, net 4999 returns 0, meaning no further approval.
@@ -106,7 +106,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			// With ForbidOwnUser set, the user who last moved the order must not approve it next.
 			// That is the order's owner before any level, otherwise whoever wrote the latest
 			// ActionType 2 log entry for the current level.
-			if (DataMethods.gbGetDBValue(oClientInfo, "ForbidOwnUser", "tdOrderApprovals", "ApprovalID=" + lApprovalID, false, wfEnumDataSources.wfDataSourceClient))
+			if (DataMethods.gbGetDBValue(oClientInfo, "ForbidOwnUser", "tdOrderApprovals", "ApprovalID=" + lApprovalID, false, wfEnumDataSources.wfDataSourceData))
 			{
 				int lApprovalLevelID = oOrder.oMember.get_lProp("ApprovalLevelID", 0);
 				if (lApprovalLevelID == 0)
@@ -117,26 +117,26 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				{
 					// MAX(LogID) picks the most recent matching log entry. If none exists it
 					// yields 0, and the user lookup below falls back to an empty name.
-					int lLogID = DataMethods.glGetDBValue(oClientInfo, "MAX(LogID)", "tdOrderStateLog", "OrderID=" + oOrder.lOrderID + " AND AreaID=0 AND ActionType=2 AND ApprovalLevelID=" + lApprovalLevelID, 0, wfEnumDataSources.wfDataSourceClient);
-					if (sUser == DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdOrderStateLog", "LogID=" + lLogID, "", wfEnumDataSources.wfDataSourceClient))
+					int lLogID = DataMethods.glGetDBValue(oClientInfo, "MAX(LogID)", "tdOrderStateLog", "OrderID=" + oOrder.lOrderID + " AND AreaID=0 AND ActionType=2 AND ApprovalLevelID=" + lApprovalLevelID, 0, wfEnumDataSources.wfDataSourceData);
+					if (sUser == DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdOrderStateLog", "LogID=" + lLogID, "", wfEnumDataSources.wfDataSourceData))
 						return false;
 				}
 			}
 
 			// The level's own UserName grants permission directly, before groups and extra users
 			// are checked.
-			if (sUser == DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdOrderApprovalLevels", "LevelID=" + lLevelID, "", wfEnumDataSources.wfDataSourceClient)) return true;
+			if (sUser == DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdOrderApprovalLevels", "LevelID=" + lLevelID, "", wfEnumDataSources.wfDataSourceData)) return true;
 
 			string sUserGroups = dorrador.Sys.Permissions.PermissionInfos.gsGetUserGroups(oClientInfo, sUser, false, true);
 			// The group list is inserted as a ready SQL list inside IN (...), so an empty list
 			// must skip the query rather than build "IN ()".
 			if (!String.IsNullOrEmpty(sUserGroups))
 			{
-				if (DataMethods.gbDBExists(oClientInfo, "LevelID", "tdOrderApprovalLevelUserGroups", "LevelID=" + lLevelID + " AND UserGroup IN (" + sUserGroups + ")", wfEnumDataSources.wfDataSourceClient))
+				if (DataMethods.gbDBExists(oClientInfo, "LevelID", "tdOrderApprovalLevelUserGroups", "LevelID=" + lLevelID + " AND UserGroup IN (" + sUserGroups + ")", wfEnumDataSources.wfDataSourceData))
 					return true;
 			}
 
-			return DataMethods.gbDBExists(oClientInfo, "LevelID", "tdOrderApprovalLevelUsers", "LevelID=" + lLevelID + " AND UserName=" + DataTools.gsStr2Sql(sUser), wfEnumDataSources.wfDataSourceClient);
+			return DataMethods.gbDBExists(oClientInfo, "LevelID", "tdOrderApprovalLevelUsers", "LevelID=" + lLevelID + " AND UserName=" + DataTools.gsStr2Sql(sUser), wfEnumDataSources.wfDataSourceData);
 		}
 
 		public static string gsGetApprovalUsers(ClientInfo oClientInfo, SalesOrder oOrder)
@@ -156,9 +156,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			Sys.Data.Recordset rs;
 			// The result starts with the level's own user and collects names separated by ";". It
 			// may begin with ";" when that user is empty.
-			sRes = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdOrderApprovalLevels", "LevelID=" + lLevelID, "", wfEnumDataSources.wfDataSourceClient);
+			sRes = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdOrderApprovalLevels", "LevelID=" + lLevelID, "", wfEnumDataSources.wfDataSourceData);
 
-			rs = DataMethods.grsGetDBRecordset(oClientInfo, "UserName", "tdOrderApprovalLevelUsers", "LevelID=" + lLevelID, "", "", wfEnumDataSources.wfDataSourceClient);
+			rs = DataMethods.grsGetDBRecordset(oClientInfo, "UserName", "tdOrderApprovalLevelUsers", "LevelID=" + lLevelID, "", "", wfEnumDataSources.wfDataSourceData);
 			while (!rs.EOF)
 			{
 				sUserName = rs.get_Item("UserName").sValue;
@@ -169,7 +169,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				rs.MoveNext();
 			}
 
-			rs = DataMethods.grsGetDBRecordset(oClientInfo, "UserGroup", "tdOrderApprovalLevelUserGroups", "LevelID=" + lLevelID, "", "", wfEnumDataSources.wfDataSourceClient);
+			rs = DataMethods.grsGetDBRecordset(oClientInfo, "UserGroup", "tdOrderApprovalLevelUserGroups", "LevelID=" + lLevelID, "", "", wfEnumDataSources.wfDataSourceData);
 			while (!rs.EOF)
 			{
 				sGroup = rs.get_Item("UserGroup").sValue;
@@ -205,7 +205,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				return Sys.Tools.DataTypeFunctions.gbCBool(args.get_sProp("NeedsApproval", ""));
 			}
 
-			return DataMethods.gbGetDBValue(oClientInfo, "NeedsApproval", "tdOrderApprovalLevels", "LevelID=" + lLevelID, false, wfEnumDataSources.wfDataSourceClient);
+			return DataMethods.gbGetDBValue(oClientInfo, "NeedsApproval", "tdOrderApprovalLevels", "LevelID=" + lLevelID, false, wfEnumDataSources.wfDataSourceData);
 		}
 
 		public static bool gbSendOrder(ClientInfo oClientInfo, SalesOrder oOrder, string sComment, string sUserName)
@@ -223,7 +223,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			// Sending fails unless the recipient may approve the next level.
 			if (!SalesOrderApprovals.gbGetApprovalPermission(oClientInfo, oOrder, sUserName))
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Dieser Benutzer ist zur Freigabe nicht berechtigt."), "", wfEnumErrorTypes.wfErrorBreakMortal, 0);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Dieser Benutzer ist zur Freigabe nicht berechtigt."), "", wfEnumErrorTypes.wfErrorTypeError, 0);
 				return false;
 			}
 
@@ -235,7 +235,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			// reason shown to the user.
 			if (SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, false) == 0)
 			{
-				oClientInfo.oErrors.bAdd(0, oOrder.oMember.get_sProp("Message", ""), "", wfEnumErrorTypes.wfErrorBreakMortal, 0);
+				oClientInfo.oErrors.bAdd(0, oOrder.oMember.get_sProp("Message", ""), "", wfEnumErrorTypes.wfErrorTypeError, 0);
 				return false;
 			}
 
@@ -272,7 +272,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			// Mail is only sent when the level has SendMail set and both addresses resolve.
 			// Without a configured sender, the address from the user lookup with an empty name is
 			// used.
-			if (DataMethods.gbGetDBValue(oClientInfo, "SendMail", "tdOrderApprovalLevels", "LevelID=" + lLevelID, false, wfEnumDataSources.wfDataSourceClient))
+			if (DataMethods.gbGetDBValue(oClientInfo, "SendMail", "tdOrderApprovalLevels", "LevelID=" + lLevelID, false, wfEnumDataSources.wfDataSourceData))
 			{
 				sEmailFrom = GeneralProperties.gsGetGeneralProperty(oClientInfo, "OrderApproval_EMailFrom");
 				sEmailTo = dorrador.Sys.Main.User.gsGetUserEMail(oClientInfo, oClientInfo.sAppName, sUserName);
@@ -312,7 +312,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			// Approve and deny check the current user, unlike send, which checks the recipient.
 			if (!gbGetApprovalPermission(oClientInfo, oOrder))
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Sie sind zur Freigabe nicht berechtigt."), "", wfEnumErrorTypes.wfErrorBreakMortal, 0);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Sie sind zur Freigabe nicht berechtigt."), "", wfEnumErrorTypes.wfErrorTypeError, 0);
 				return false;
 			}
 
@@ -328,7 +328,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			oOrder.oMember.set_Prop("ApprovalText", sComment);
 			if (SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, false) == 0)
 			{
-				oClientInfo.oErrors.bAdd(0, oOrder.oMember.get_sProp("Message", ""), "", wfEnumErrorTypes.wfErrorBreakMortal, 0);
+				oClientInfo.oErrors.bAdd(0, oOrder.oMember.get_sProp("Message", ""), "", wfEnumErrorTypes.wfErrorTypeError, 0);
 				return false;
 			}
 
@@ -362,7 +362,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			Tasks.glCreateEntityTask(oClientInfo, sSubject, oOrder.oMember.get_sProp("UserName", ""), "SalesOrders", oOrder.oMember.get_lProp("OrderID", 0), sContent);
 
 			// Mail uses the SendMail flag of the level just approved, not the next one.
-			if (DataMethods.gbGetDBValue(oClientInfo, "SendMail", "tdOrderApprovalLevels", "LevelID=" + lLevelID, false, wfEnumDataSources.wfDataSourceClient))
+			if (DataMethods.gbGetDBValue(oClientInfo, "SendMail", "tdOrderApprovalLevels", "LevelID=" + lLevelID, false, wfEnumDataSources.wfDataSourceData))
 			{
 				sEmailFrom = GeneralProperties.gsGetGeneralProperty(oClientInfo, "OrderApproval_EMailFrom");
 				sEmailTo = dorrador.Sys.Main.User.gsGetUserEMail(oClientInfo, oClientInfo.sAppName, oOrder.oMember.get_sProp("UserName", ""));
@@ -393,7 +393,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 			if (!SalesOrderApprovals.gbGetApprovalPermission(oClientInfo, oOrder))
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Sie sind zur Freigabe nicht berechtigt."), "", wfEnumErrorTypes.wfErrorBreakMortal, 0);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Sie sind zur Freigabe nicht berechtigt."), "", wfEnumErrorTypes.wfErrorTypeError, 0);
 				return false;
 			}
 
@@ -408,7 +408,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			oOrder.oMember.set_Prop("ApprovalText", sComment);
 			if (SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, false) == 0)
 			{
-				oClientInfo.oErrors.bAdd(0, oOrder.oMember.get_sProp("Message", ""), "", wfEnumErrorTypes.wfErrorBreakMortal, 0);
+				oClientInfo.oErrors.bAdd(0, oOrder.oMember.get_sProp("Message", ""), "", wfEnumErrorTypes.wfErrorTypeError, 0);
 				return false;
 			}
 
@@ -433,7 +433,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 			Tasks.glCreateEntityTask(oClientInfo, sSubject, oOrder.oMember.get_sProp("UserName", ""), "SalesOrders", oOrder.oMember.get_lProp("OrderID", 0), sContent);
 
-			if (DataMethods.gbGetDBValue(oClientInfo, "SendMail", "tdOrderApprovalLevels", "LevelID=" + lLevelID, false, wfEnumDataSources.wfDataSourceClient))
+			if (DataMethods.gbGetDBValue(oClientInfo, "SendMail", "tdOrderApprovalLevels", "LevelID=" + lLevelID, false, wfEnumDataSources.wfDataSourceData))
 			{
 				sEmailFrom = GeneralProperties.gsGetGeneralProperty(oClientInfo, "OrderApproval_EMailFrom");
 				sEmailTo = dorrador.Sys.Main.User.gsGetUserEMail(oClientInfo, oClientInfo.sAppName, oOrder.oMember.get_sProp("UserName", ""));
@@ -473,10 +473,10 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			string sWhere = "AreaID=0 AND InActive=0 AND OrderTypeID=" + lOrderType;
 
 			// Returns 0 early when no scheme exists for the order type, without reading any rows.
-			if (!DataMethods.gbDBExists(oClientInfo, "TypeID", sTabs, sWhere, wfEnumDataSources.wfDataSourceClient))
+			if (!DataMethods.gbDBExists(oClientInfo, "TypeID", sTabs, sWhere, wfEnumDataSources.wfDataSourceData))
 				return 0;
 
-			rs = DataMethods.grsGetDBRecordset(oClientInfo, "tdOrderApprovalTypes.*", sTabs, sWhere, "", "",wfEnumDataSources.wfDataSourceClient);
+			rs = DataMethods.grsGetDBRecordset(oClientInfo, "tdOrderApprovalTypes.*", sTabs, sWhere, "", "",wfEnumDataSources.wfDataSourceData);
 			while (!rs.EOF)
 			{
 				int lProjOK = rs.get_Item("ProjectID").lValue;

@@ -98,7 +98,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 					return true;
 
 				bool bOpenItemWithoutTransferAccountingTransfer = DataMethods.gbGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings",
-					"Setting='CreateOpenItemsWithoutFMSTransfer' AND DivisionNr=" + oSalesOrder.oMember.get_lProp("DivisionNr"), false, PublicEnums.wfEnumDataSources.Userdata);
+					"Setting='CreateOpenItemsWithoutFMSTransfer' AND DivisionNr=" + oSalesOrder.oMember.get_lProp("DivisionNr"), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (!bOpenItemWithoutTransferAccountingTransfer)
 					return true;
 			}
@@ -117,7 +117,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 					if (!OIDebtAccounting.gbDeleteOpenItem(oClientInfo, oSalesOrder.lOrderID, true, ref sMessageError))
 					{
 						if (Extensions.bIsNotNullOrEmpty(sMessageError))
-							oClientInfo.oErrors.bAdd((int)dorrador.Sys.Errors.enBasicErrors.ErrorLongDescription, sMessageError, "", PublicEnums.wfEnumErrorTypes.Critical);
+							oClientInfo.oErrors.bAdd((int)dorrador.Sys.Errors.enBasicErrors.ErrorLongDescription, sMessageError, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 						return false;
 					}
 				}
@@ -286,7 +286,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 					if (!bOK)
 					{
 						if (Extensions.bIsNotNullOrEmpty(sMessageError))
-							oClientInfo.oErrors.bAdd((int)dorrador.Sys.Errors.enBasicErrors.ErrorLongDescription, sMessageError, "", PublicEnums.wfEnumErrorTypes.Critical);
+							oClientInfo.oErrors.bAdd((int)dorrador.Sys.Errors.enBasicErrors.ErrorLongDescription, sMessageError, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 						return false;
 					}
 					else
@@ -454,7 +454,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 if (!bOK)
                 {
                     if (Extensions.bIsNotNullOrEmpty(sMessageError))
-                        oClientInfo.oErrors.bAdd((int)dorrador.Sys.Errors.enBasicErrors.ErrorLongDescription, sMessageError, "", PublicEnums.wfEnumErrorTypes.Critical);
+                        oClientInfo.oErrors.bAdd((int)dorrador.Sys.Errors.enBasicErrors.ErrorLongDescription, sMessageError, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
                 

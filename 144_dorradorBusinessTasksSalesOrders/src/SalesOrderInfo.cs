@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 													+ "BookingDate,DivisionNr,InvoiceJournal,POSPointOfSaleID",
 													"tdSalesOrders",
 													"OrderID=" + lOrderID,
-													"", "", PublicEnums.wfEnumDataSources.DataRefinementOnly);
+													"", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// An unknown OrderID is treated as editable, not locked.
 			if (rsInfo.EOF) return false;
 
@@ -155,7 +155,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 						"Completed, SumInvoicedInternal, "
 						+ " (SumInvoicedInternal-SumPayedInternal-SumCashDiscountInternal) AS OpenAmount",
 						"tdOpenItemsDebtMain", "BookingSource=0 AND BookingID=" + lOrderID,
-						"", "", PublicEnums.wfEnumDataSources.DataRefinementOnly);
+						"", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (!rsOP.EOF)
 					{
 						// A zero invoiced sum never blocks, even when Completed is set; otherwise
@@ -173,7 +173,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 			// Prüfung auf Zentralregulierung
 			if (DataMethods.gbDBExists(oClientInfo, "OrderID", "tdCentralTransactorBatchItems", "OrderID=" + lOrderID,
-										PublicEnums.wfEnumDataSources.DataRefinementOnly))
+										PublicEnums.wfEnumDataSources.wfDataSourceData))
 			{
 				sMsgTemp = Dictionary.gsTranslate(oClientInfo, "Der Beleg kann nicht geändert werden!");
 				sMsg = sMsgTemp + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, "Er wurde bereits an einen Zentralregulier abgerechnet.");
@@ -256,12 +256,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			}
 
 			// Prüfung Dokumentensperre
-			int lLockType = DataMethods.glGetDBValue(oClientInfo, "LockType", "tdSalesOrderLocks", "OrderID=" + lOrderID, 0, PublicEnums.wfEnumDataSources.DataRefinementOnly);
+			int lLockType = DataMethods.glGetDBValue(oClientInfo, "LockType", "tdSalesOrderLocks", "OrderID=" + lOrderID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// Any non-zero lock type blocks the change. Its description from tdSalesOrderLockTypes
 			// is translated and shown; if no description is found, only the heading remains.
 			if (lLockType != 0)
 			{
-				string msLockDesc = DataMethods.gsGetDBValue(oClientInfo, "LockTypeDesc", "tdSalesOrderLockTypes", "LockTypeID=" + lLockType, "", PublicEnums.wfEnumDataSources.DataRefinementOnly);
+				string msLockDesc = DataMethods.gsGetDBValue(oClientInfo, "LockTypeDesc", "tdSalesOrderLockTypes", "LockTypeID=" + lLockType, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				sMsgTemp = Dictionary.gsTranslate(oClientInfo, "Der Beleg kann nicht geändert werden!");
 				sMsg = sMsgTemp + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, msLockDesc);
 				return true;
@@ -307,7 +307,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 					mbOrdersAvailable = DataMethods.gbDBExists(oClientInfo, "mp.MainPositionID", "tdSalesOrderPos p "
 								+ " INNER JOIN tdSalesOrderMainPos mp ON p.MainPosID=mp.MainPositionID",
 								"p.OrderID=" + lOrderID + " AND mp.State2>0 ",
-								PublicEnums.wfEnumDataSources.DataRefinementOnly);
+								PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					if (mbOrdersAvailable)
 					{
@@ -328,14 +328,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
 					mbOrdersAvailable = DataMethods.gbDBExists(oClientInfo, "mp.MainPositionID", "tdSalesOrderPos p "
 									   + " INNER JOIN tdSalesOrderMainPos mp ON p.MainPosID=mp.MainPositionID",
 									   "p.OrderID=" + lOrderID + " AND mp.State2>0 ",
-										PublicEnums.wfEnumDataSources.DataRefinementOnly);
+										PublicEnums.wfEnumDataSources.wfDataSourceData);
 					// True when no main position remains with State2 < State1 and Completed1 = 0,
 					// that is, nothing is left to transfer. Combined with the check above, this
 					// means the order has been fully processed.
 					mbPendindOrders = !DataMethods.gbDBExists(oClientInfo, "mp.MainPositionID", "tdSalesOrderPos p "
 									  + " INNER JOIN tdSalesOrderMainPos mp ON p.MainPosID=mp.MainPositionID",
 									  "p.OrderID=" + lOrderID + " AND (mp.State2<mp.State1) AND mp.Completed1=0 ",
-									  PublicEnums.wfEnumDataSources.DataRefinementOnly);
+									  PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					if (mbOrdersAvailable && mbPendindOrders)
 					{
@@ -357,7 +357,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 					// referenced by another position through ReferencePosID.
 					bLiefBelegeVorhanden = DataMethods.gbDBExists(oClientInfo, "p2.OrderPosID", "tdSalesOrderPos p "
 							+ " INNER JOIN tdSalesOrderPos p2 ON p.OrderPosID=p2.ReferencePosID", "p.OrderID=" + lOrderID,
-							PublicEnums.wfEnumDataSources.DataRefinementOnly);
+							PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (bLiefBelegeVorhanden)
 					{
 						sMsgTemp = Dictionary.gsTranslate(oClientInfo, "Der Beleg kann nicht geändert werden!");
@@ -439,8 +439,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 			if (!oSalesOrder.gbLoad(oClientInfo, lOrderID, false)) return false;
 
-			lStock = DataMethods.gbGetDBValue(oClientInfo, "WarehouseStock", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), false, PublicEnums.wfEnumDataSources.DataRefinementOnly);
-			lChargeSerialNumbers = DataMethods.gbGetDBValue(oClientInfo, "CheckSerialCharge", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), false, PublicEnums.wfEnumDataSources.DataRefinementOnly);
+			lStock = DataMethods.gbGetDBValue(oClientInfo, "WarehouseStock", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
+			lChargeSerialNumbers = DataMethods.gbGetDBValue(oClientInfo, "CheckSerialCharge", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType"), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			foreach (SalesOrderPos oSalesOrderPos in oSalesOrder.Positions)
 			{
@@ -561,7 +561,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			// Finds the lowest OrderID among follow-up documents that are unprocessed (OrderState
 			// 0 or 2). Returns 0 when there are none. This read uses NOLOCK, so it can see data
 			// that has not been committed.
-			lOrderIDN = DataMethods.glGetDBValue(oClientInfo, "MIN(OrderID)", "tdSalesOrders WITH (NOLOCK) ", "OrderState IN (0,2) AND ReferenceOrderID=" + lOrderID, 0, PublicEnums.wfEnumDataSources.DataRefinementOnly);
+			lOrderIDN = DataMethods.glGetDBValue(oClientInfo, "MIN(OrderID)", "tdSalesOrders WITH (NOLOCK) ", "OrderState IN (0,2) AND ReferenceOrderID=" + lOrderID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			return lOrderIDN;
 		}
 
@@ -576,7 +576,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			string sMsg, sUser;
 			DateTime dtCreationDate;
 
-			int lOrderState = DataMethods.glGetDBValue(oClientInfo, "OrderState", "tdSalesOrders", "OrderID=" + lOrderID, 0, PublicEnums.wfEnumDataSources.DataRefinementOnly);
+			int lOrderState = DataMethods.glGetDBValue(oClientInfo, "OrderState", "tdSalesOrders", "OrderID=" + lOrderID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (lOrderState == 0)
 				sMsg = "Der Beleg kann nicht weiterverarbeitet werden, da es bereits einen neuen, noch nicht verarbeiteten Beleg vom Typ \"$1\" gibt, der am $3 vom Benutzer \"$2\" angelegt wurde.";
@@ -584,16 +584,16 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				sMsg = "Der Beleg kann nicht weiterverarbeitet werden, da es bereits einen noch nicht verarbeiteten Beleg vom Typ \"$1\" mit der Nummer \"$4\" gibt.";
 			sMsg = Dictionary.gsTranslate(oClientInfo, sMsg);
 
-			sMsg = StringFunctions.Replace(sMsg, "$1", DataMethods.gsGetDBValue(oClientInfo, "OrderTypeDesc", "tdSalesOrders", "OrderID=" + lOrderID, "", PublicEnums.wfEnumDataSources.DataRefinementOnly), true);
-			sUser = DataMethods.gsGetDBValue(oClientInfo, "CreationUser", "tdSalesOrders", "OrderID=" + lOrderID, "", PublicEnums.wfEnumDataSources.DataRefinementOnly);
+			sMsg = StringFunctions.Replace(sMsg, "$1", DataMethods.gsGetDBValue(oClientInfo, "OrderTypeDesc", "tdSalesOrders", "OrderID=" + lOrderID, "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
+			sUser = DataMethods.gsGetDBValue(oClientInfo, "CreationUser", "tdSalesOrders", "OrderID=" + lOrderID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// Falls back to UserName when CreationUser is empty.
-			if (sUser.bIsNullOrEmpty()) sUser = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdSalesOrders", "OrderID=" + lOrderID, "", PublicEnums.wfEnumDataSources.DataRefinementOnly);
+			if (sUser.bIsNullOrEmpty()) sUser = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdSalesOrders", "OrderID=" + lOrderID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			sMsg = StringFunctions.Replace(sMsg, "$2", User.gsGetUserDesc(oClientInfo, sUser), true);
 			// If no date is found, DateTime(0) is used, which shows as 01.01.0001.
-			dtCreationDate = DataMethods.gdtGetDBValue(oClientInfo, "CreationDate", "tdSalesOrders", "OrderID=" + lOrderID, new DateTime(0), PublicEnums.wfEnumDataSources.DataRefinementOnly);
+			dtCreationDate = DataMethods.gdtGetDBValue(oClientInfo, "CreationDate", "tdSalesOrders", "OrderID=" + lOrderID, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
 			sMsg = StringFunctions.Replace(sMsg, "$3", dtCreationDate.ToShortDateString(), true);
 
-			string sOrderNr = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + lOrderID, "", PublicEnums.wfEnumDataSources.DataRefinementOnly);
+			string sOrderNr = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + lOrderID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			sMsg = StringFunctions.Replace(sMsg, "$4", sOrderNr, true);
 
 			return sMsg;
@@ -606,7 +606,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			// A product counts as a batch product when any of its dimensions has a type with
 			// IsCharge = -1.
 			rsProDim = DataMethods.gfrsGetFastRecordset(oClientInfo, "pd.DimensionID", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID",
-				"pd.ProductID=" + lProductID + " AND dt.IsCharge=-1", "", "", PublicEnums.wfEnumDataSources.DataRefinementOnly);
+				"pd.ProductID=" + lProductID + " AND dt.IsCharge=-1", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			return !rsProDim.EOF;
 		}

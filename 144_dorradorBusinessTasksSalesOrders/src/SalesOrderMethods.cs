@@ -73,11 +73,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, StringFunctions.Join(sFields, ","),
                 "tdCustomers,tdAddresses", ("tdCustomers.AddressID=tdAddresses.AddressID AND CustomerID=" + lCustomerID),
-                "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (oRS.EOF)
                 {
-                    oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler bei der Ermittlung des Kunden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                    oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler bei der Ermittlung des Kunden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
                 int num = BasicFunctions.UBound((System.Array)sFields);
@@ -117,7 +117,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (!dorrador.Sys.Tools.DataTypeFunctions.IsDBNull((object)oRS.get_Fields("Representative").Value))
                         {
                             oSalesOrder.oMember.set_Prop("RepresentativeID", (object)oRS.get_Fields("Representative").lValue);
-                            oSalesOrder.oMember.set_Prop("RepresentativeGroup", (object)dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "RepresentativeGroup", "tdRepresentatives", ("RepresentativeID=" + oRS.get_Fields("Representative").lValue), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem));
+                            oSalesOrder.oMember.set_Prop("RepresentativeGroup", (object)dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "RepresentativeGroup", "tdRepresentatives", ("RepresentativeID=" + oRS.get_Fields("Representative").lValue), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
                         }
                     }
                     else if (sC == "Division")
@@ -198,14 +198,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 lPaymentCondition = glGetCustomerPaymentCondition(oClientInfo, lCustomerID, sDivisionId, oSalesOrder.oMember.get_lProp("OrderType", 0));
                 oRS.Close();
 
-                lCustDefaultShipmentAddressID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DefaultShipmentAddress", "tdCustomers", ("CustomerID=" + lCustomerID), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                lCustDefaultShipmentAddressID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DefaultShipmentAddress", "tdCustomers", ("CustomerID=" + lCustomerID), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // A default shipment address overwrites the delivery address and recalculates
                 // taxation from its country.
                 if (lCustDefaultShipmentAddressID != 0)
                 {
                     oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2,Street,Street2,Country,PostalCode,City,POBox,POPostalCode,POCity,IsPrivateAddress,AddrTitle,AddrContactTitle",
-                    "tdAddresses", ("AddressID=" + lCustDefaultShipmentAddressID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                    "tdAddresses", ("AddressID=" + lCustDefaultShipmentAddressID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (!oRS.EOF)
                     {
@@ -239,12 +239,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     }
                 }
 
-                lCustDefaultPaymentAddressID = DataMethods.glGetDBValue(oClientInfo, "DefaultPaymentAddress", "tdCustomers", ("CustomerID=" + lCustomerID), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                lCustDefaultPaymentAddressID = DataMethods.glGetDBValue(oClientInfo, "DefaultPaymentAddress", "tdCustomers", ("CustomerID=" + lCustomerID), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lCustDefaultPaymentAddressID != 0)
                 {
                     oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2,Street,Street2,Country,PostalCode,City,POBox,POPostalCode,POCity,IsPrivateAddress,AddrTitle,AddrContactTitle",
-                    "tdAddresses", ("AddressID=" + lCustDefaultPaymentAddressID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                    "tdAddresses", ("AddressID=" + lCustDefaultPaymentAddressID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (!oRS.EOF)
                     {
@@ -276,12 +276,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // its VAT number and buyer reference replace the customer's.
                 if (oSalesOrder.oMember.get_lProp("InvoiceTo", 0) != 0)
                 {
-                    lCustDefaultPaymentAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", ("CustomerID=" + oSalesOrder.oMember.get_lProp("InvoiceTo", 0)), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                    lCustDefaultPaymentAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", ("CustomerID=" + oSalesOrder.oMember.get_lProp("InvoiceTo", 0)), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     oSalesOrder.oMember.set_Prop("PaymentAddressID", (object)lCustDefaultPaymentAddressID);
 
                     oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2,Street,Street2,Country,PostalCode,City,POBox,POPostalCode,POCity,IsPrivateAddress,AddrTitle,AddrContactTitle",
-                    "tdAddresses", ("AddressID=" + lCustDefaultPaymentAddressID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                    "tdAddresses", ("AddressID=" + lCustDefaultPaymentAddressID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (!oRS.EOF)
                     {
@@ -314,10 +314,10 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     }
 
                     oSalesOrder.oMember.set_Prop("VATNumber", dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "EUVATNumber", "tdCustomers", ("CustomerID=" + oSalesOrder.oMember.get_lProp("InvoiceTo", 0)),
-                    "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem));
+                    "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 
                     oSalesOrder.oMember.set_Prop("BuyerReference", dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "BuyerReference", "tdCustomers", ("CustomerID=" + oSalesOrder.oMember.get_lProp("InvoiceTo", 0)),
-                    "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem));
+                    "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
                 }
 
                 mbSetAddressAttributes(oClientInfo, oSalesOrder);
@@ -338,7 +338,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 
                 if (oSalesOrder.oMember.get_lProp("CostCenter", 0) == 0) oSalesOrder.oMember.set_Prop("CostCenter", (object)dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostCenter",
-                "tdDivisions", "DivisionID=" + sDivisionId, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem));
+                "tdDivisions", "DivisionID=" + sDivisionId, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 
                 oSalesOrder.oMember.set_Prop("DeliveryCondition", (object)gsGetCustomerDeliveryCondition(oClientInfo, lCustomerID, sDivisionId));
 
@@ -346,7 +346,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(oSalesOrder.oMember.get_sProp("OrderState", ""))) oSalesOrder.oMember.set_Prop("OrderState", (object)0);
                 oSalesOrder.oMember.set_Prop("ManualOrderState", (object)dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "StateID", "tdSalesOrderStates",
-                "DefaultState<>0", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem));
+                "DefaultState<>0", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 
                 lActualState = SalesOrderType.glCustomerOrderState(oClientInfo, oSalesOrder.oMember.get_lProp("CustomerID", 0), oSalesOrder.oMember.get_lProp("OrderType", 0));
 
@@ -354,20 +354,20 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // default.
                 if (lActualState == 0)
                     lActualState = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DefaultState", "tdSalesOrderTypes", ("OrderType=" +
-                    oSalesOrder.oMember.get_lProp("OrderType", 0)), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                    oSalesOrder.oMember.get_lProp("OrderType", 0)), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lActualState != 0)
                     oSalesOrder.oMember.set_Prop("ManualOrderState", (object)lActualState);
 
                 if (oSalesOrder.oMember.get_lProp("ConsignmentWarehouse", 0) == 0)
                     oSalesOrder.oMember.set_Prop("ConsignmentWarehouse", (object)dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DefaultWarehouse", "tdSalesOrderTypes",
-                    "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem));
+                    "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 
                 gbSetProjectID(oClientInfo, oSalesOrder, oSalesOrder.oMember.get_lProp("ProjectID", 0), true);
 
                 if (!dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrder", "SetCustomer", "", oSalesOrder, ref sErrorMessage))
                 {
-                    oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                    oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
                 return bResult;
@@ -389,34 +389,34 @@ namespace dorrador.BusinessTasks.Sales.Orders
         {
             try
             {
-                if (DataMethods.glGetDBValue(oClientInfo, "StateOutput", "tdSalesOrderTypes", "OrderType=" + (int)oSalesOrder.oMember.get_lProp("OrderType", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem) != 0)
+                if (DataMethods.glGetDBValue(oClientInfo, "StateOutput", "tdSalesOrderTypes", "OrderType=" + (int)oSalesOrder.oMember.get_lProp("OrderType", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) != 0)
                 {
                     return false;
                 }
                 // Template customer search order: prospect, prospect group, division, country,
                 // country group, web shop property.
-                int lCustID = DataMethods.glGetDBValue(oClientInfo, "TemplateCustomer", "tdProspects", "ProspectID=" + lProspectID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                int lCustID = DataMethods.glGetDBValue(oClientInfo, "TemplateCustomer", "tdProspects", "ProspectID=" + lProspectID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lCustID == 0)
                 {
-                    string sProspectGroup = DataMethods.gsGetDBValue(oClientInfo, "ProspectGroup", "tdProspects", "ProspectID=" + lProspectID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                    string sProspectGroup = DataMethods.gsGetDBValue(oClientInfo, "ProspectGroup", "tdProspects", "ProspectID=" + lProspectID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sProspectGroup)) lCustID = DataMethods.glGetDBValue(oClientInfo, "TemplateCustomer", "tdProspectGroups", "ProspectGroupName=" +
-                    dorrador.Sys.Data.DataTools.gsStr2Sql(sProspectGroup), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                    dorrador.Sys.Data.DataTools.gsStr2Sql(sProspectGroup), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
 
                 if (lCustID == 0) lCustID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DivisionTemplateCustomer", "tdDivisions", "DivisionID=" +
-                (int)oClientInfo.oClientProperties.lDivisionNr, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                (int)oClientInfo.oClientProperties.lDivisionNr, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lCustID == 0)
                 {
-                    int lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdProspects", "ProspectID=" + lProspectID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
-                    string sCountry = DataMethods.gsGetDBValue(oClientInfo, "Country", "tdAddresses", "AddressID=" + (int)lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                    int lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdProspects", "ProspectID=" + lProspectID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    string sCountry = DataMethods.gsGetDBValue(oClientInfo, "Country", "tdAddresses", "AddressID=" + (int)lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCountry))
                     {
                         lCustID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "CountryID=" +
-                        dorrador.Sys.Data.DataTools.gsStr2Sql(sCountry), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                        dorrador.Sys.Data.DataTools.gsStr2Sql(sCountry), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (lCustID == 0) lCustID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "cg.DefaultCustomer", "tdCountryGroups cg \t  " +
-                        " INNER JOIN tdCountries c ON c.CountryGroup=cg.CountryGroupName", "c.CountryID=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sCountry), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                        " INNER JOIN tdCountries c ON c.CountryGroup=cg.CountryGroupName", "c.CountryID=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sCountry), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                 }
 
@@ -463,11 +463,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 if (lProspectID == -1) lProspectID = oSalesOrder.oMember.get_lProp("ProspectID", 0);
 
                 Recordset oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, StringFunctions.Join(sFields, ","),
-                "tdProspects,tdAddresses", ("tdProspects.AddressID=tdAddresses.AddressID AND ProspectID=" + lProspectID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                "tdProspects,tdAddresses", ("tdProspects.AddressID=tdAddresses.AddressID AND ProspectID=" + lProspectID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (oRS.EOF)
                 {
-                    oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler bei der Ermittlung des Interessenten."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                    oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler bei der Ermittlung des Interessenten."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -490,7 +490,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (!dorrador.Sys.Tools.DataTypeFunctions.IsDBNull((object)oRS.get_Fields("Representative").Value))
                         {
                             oSalesOrder.oMember.set_Prop("RepresentativeID", (object)oRS.get_Fields("Representative").lValue);
-                            oSalesOrder.oMember.set_Prop("RepresentativeGroup", (object)dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "RepresentativeGroup", "tdRepresentatives", ("RepresentativeID=" + oRS.get_Fields("Representative").lValue), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem));
+                            oSalesOrder.oMember.set_Prop("RepresentativeGroup", (object)dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "RepresentativeGroup", "tdRepresentatives", ("RepresentativeID=" + oRS.get_Fields("Representative").lValue), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
                         }
                     }
                     else if (dorrador.Sys.Tools.DataTypeFunctions.IsDBNull(oRS.get_Fields(sFields[i]).Value))
@@ -621,12 +621,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 whereClause2 = "otc.AddressID=" + oSalesOrder.oMember.get_lProp("AddressID", 0) + " AND otc.TypeID=0 AND c.InActive=0 AND otc.OrderTypeID=" + oSalesOrder.oMember.get_lProp("OrderType", 0);
 
                 lContactID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "c.ContactID", "tdOrderTypeContacts otc INNER JOIN tdContacts c ON otc.ContactID=c.ContactID",
-                whereClause2, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                whereClause2, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (bTransfer)
                 {
                     if (lContactID == 0)
                     {
-                        bDeleteContact = dorrador.Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "DeleteContact", "tdOrderTypeContacts", whereClause, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                        bDeleteContact = dorrador.Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "DeleteContact", "tdOrderTypeContacts", whereClause, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         clearContactOnTransfer = dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "Sales_ClearTransferContact", false, 0, 0);
                         if (!bDeleteContact && !clearContactOnTransfer)
                         {
@@ -636,7 +636,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     }
                     else
                     {
-                        bTransferContact = dorrador.Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "TransferContact", "tdOrderTypeContacts", whereClause, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                        bTransferContact = dorrador.Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "TransferContact", "tdOrderTypeContacts", whereClause, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (bTransferContact)
                         {
                             gbReplacePlaceHolders(oClientInfo, oSalesOrder);
@@ -651,13 +651,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 // Without a contact, the name comes from the address record.
                 sContactName = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ContactName", "tdAddresses",
-                "AddressID=" + oSalesOrder.oMember.get_lProp("AddressID", 0), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                "AddressID=" + oSalesOrder.oMember.get_lProp("AddressID", 0), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             }
             else
             {
                 sContactName = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ContactName", "tdContacts",
-                "ContactID=" + (int)lContactID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                "ContactID=" + (int)lContactID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             oSalesOrder.oMember.set_Prop("ContactID", (object)lContactID);
@@ -679,7 +679,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                     Rs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "CompanyStreet,CompanyCountry,CompanyPostalCode,CompanyCity",
                                                                              "tdContacts", ("ContactID=" + lContactID), "", "",
-                                                                              dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                                                                              dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (!Rs.EOF)
                     {
@@ -696,7 +696,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     {
                         Rs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Street,Country,PostalCode,City,Street2",
                                                                                "tdAddresses", "AddressID=" + oSalesOrder.oMember.get_lProp("AddressID", 0), "", "",
-                                                                                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                                                                                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
                         if (!Rs.EOF)
@@ -796,7 +796,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "Recalc", DataTypeFunctions.gsCStr(oSalesOrder.lOrderID), oSalesOrder, ref sErrorMessage))
                 {
-                    oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                    oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -1540,7 +1540,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "RecalcPayments", DataTypeFunctions.gsCStr(oSalesOrder.lOrderID), oSalesOrder, ref sErrorMessage))
                 {
-                    oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                    oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -1607,7 +1607,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                         if (!dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrderPos", "TurnoverChange", "", TurnoverChange, ref sErrorMessage))
                         {
-                            oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                            oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                             return false;
                         }
                         oPos.oMember.set_Prop("PrevInternalTurnover", (object)oPos.oMember.get_cProp("InternalTurnover", (decimal)0));
@@ -1616,7 +1616,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 if (!dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrder", "Recalc", DataTypeFunctions.gsCStr(oSalesOrder.lOrderID), oSalesOrder, ref sErrorMessage))
                 {
-                    oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                    oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -1827,7 +1827,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             {
                 bool result;
                 Recordset oRS;
-                oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAddresses", "AddressID=" + lAddressID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAddresses", "AddressID=" + lAddressID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (!oRS.EOF)
                 {
@@ -1879,7 +1879,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             {
                 bool result;
                 Recordset oRS;
-                oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAddresses", "AddressID=" + lAddressID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAddresses", "AddressID=" + lAddressID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (!oRS.EOF)
                 {
@@ -2163,7 +2163,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             oOrder = new SalesOrder();
             if (!oOrder.gbLoad(oClientInfo, lOrderID, true))
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Laden des Urspungsbelegs."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Laden des Urspungsbelegs."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -2182,7 +2182,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             out_oPara.set_Prop("KeepCreditCard", bKeepCreditCard);
             if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "Copy", "", out_oPara, ref sErrorMessage))
             {
-                oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -2245,7 +2245,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             if (!oOrder.gbInitOrderType(oClientInfo, lOrderType))
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen der Belegart."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen der Belegart."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
                 return 0;
             }
@@ -2279,7 +2279,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 oOrder.oMember.set_Prop("ProspectID", (object)0);
                 if (!gbSetCustomer(oClientInfo, oOrder, (int)lCustomer))
                 {
-                    oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen des Kunden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                    oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen des Kunden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return 0;
                 }
             }
@@ -2288,13 +2288,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 if (!gbSetProspect(oClientInfo, oOrder, (int)lProspect))
                 {
                     oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen des Interessenten."), "",
-                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                    dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return 0;
                 }
             }
             else
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein Empfänger angegeben."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein Empfänger angegeben."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -2423,7 +2423,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         bQuantityReached = false;
 
                         SOrderPos.oMember.set_Prop("GetsDiscount", (object)dorrador.Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "GetsDiscount", "tdProducts",
-                        "ProductID=" + SOrderPos.oMember.get_lProp("ProductID", 0), (decimal)0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem));
+                        "ProductID=" + SOrderPos.oMember.get_lProp("ProductID", 0), (decimal)0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 
                         lListType = oOrder.oMember.get_lProp("DiscountList", 0);
                         sCustomerAssortment = oOrder.oMember.get_sProp("DiscountGroup", "");
@@ -2481,9 +2481,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (SOrderPos.oMember.get_lProp("DiscountID", 0) != 0)
                         {
                             sDiscountName = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdDiscounts", "DiscountID=" + SOrderPos.oMember.get_lProp("DiscountID", 0),
-                            "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                            "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                             if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sDiscountName)) sDiscountName = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdDiscounts", "DiscountID=" + SOrderPos.oMember.get_lProp("DiscountID", 0),
-                            "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                            "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         }
                         // Fallback name, still passed through translation.
                         if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sDiscountName)) sDiscountName = "Zwischensumme";
@@ -2517,25 +2517,25 @@ namespace dorrador.BusinessTasks.Sales.Orders
             out_oPara.set_Prop("SalesOrder", oOrder);
             if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "Copy_Save", "", out_oPara, ref sErrorMessage))
             {
-                oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
             lNewOrderID = SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, bSaveFinal);
 
             if (lNewOrderID == 0)
-                oClientInfo.oErrors.bAdd((int)0, oOrder.oMember.get_sProp("Message", ""), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, oOrder.oMember.get_sProp("Message", ""), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
             if (lNewOrderID != 0 && dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOrderCopy_Documents", false, 0, 0))
             {
                 FastRecordset fastRs = dorrador.Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "DocumentID", "tdDocumentReferences", "ReferenceID=" + lOrderID + " AND TypeID=8",
-                "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (!fastRs.EOF)
                 {
 
                     if (!dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "DocumentID", "tdDocumentReferences", "ReferenceID=" + lNewOrderID +
-                    " AND TypeID=8 AND DocumentID=" + fastRs[0].lValue, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem))
+                    " AND TypeID=8 AND DocumentID=" + fastRs[0].lValue, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                         dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, " INSERT INTO tdDocumentReferences(DocumentID,ReferenceID,TypeID) VALUES(" + fastRs[0].lValue + "," + lNewOrderID + ",8)");
                     fastRs.MoveNext();
                 }
@@ -2576,12 +2576,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
             string sResult = "";
             if (lOrderID == 0)
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein gültiger Beleg angegeben"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein gültiger Beleg angegeben"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
             else if (SalesOrderInfo.gbGetOrderInfoReadOnly(oClientInfo, lOrderID, ref sResult))
             {
-                oClientInfo.oErrors.bAdd((int)0, sResult, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, sResult, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -2595,29 +2595,29 @@ namespace dorrador.BusinessTasks.Sales.Orders
             FastRecordset fastRs;
 
             Recordset oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "OrderType,OrderNumber,OrderState,CreationDate,CreationUser", "tdSalesOrders",
-            "OrderID=" + lOrderID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+            "OrderID=" + lOrderID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (oRS.EOF)
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Laden des Belegs"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Laden des Belegs"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
             lOrderType = oRS.get_Item("OrderType").lValue;
             bIsOffer = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "IsOffer", "tdSalesOrderTypes", "OrderType=" + lOrderType,
-            0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem) != 0;
+            0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
             sOrderNumber = oRS.get_Item("OrderNumber").sValue;
             lState = oRS.get_Item("OrderState").lValue;
 
             if ((lCustomer == 0 && lProspect == 0) || (!bIsOffer && lCustomer == 0))
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein gültiger Empfänger angegeben"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein gültiger Empfänger angegeben"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
             if (!oClientInfo.oDataConn.gbBeginTrans(oClientInfo))
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Öffnen der Transaktion"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Öffnen der Transaktion"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -2632,7 +2632,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             oOrder = new SalesOrder();
             if (!oOrder.gbLoad(oClientInfo, lNewOrderID, false))
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Neu-Initialisieren des Belegs"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Neu-Initialisieren des Belegs"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
                 return 0;
             }
@@ -2648,7 +2648,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             if (SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, bSaveFinal) == 0)
             {
-                oClientInfo.oErrors.bAdd((int)0, oOrder.oMember.get_sProp("Message", ""), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, oOrder.oMember.get_sProp("Message", ""), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
                 return 0;
             }
@@ -2656,13 +2656,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (bKeepDocuments)
             {
                 fastRs = dorrador.Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "DocumentID", "tdDocumentReferences", "ReferenceID=" + lOrderID + " AND TypeID=8",
-                "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 while (!fastRs.EOF)
                 {
 
                     if (!dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "DocumentID", "tdDocumentReferences", "ReferenceID=" + lNewOrderID +
-                    " AND TypeID=8 AND DocumentID=" + fastRs[0].lValue, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem))
+                    " AND TypeID=8 AND DocumentID=" + fastRs[0].lValue, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                         dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, " INSERT INTO tdDocumentReferences(DocumentID,ReferenceID,TypeID) VALUES(" + fastRs[0].lValue + "," + lNewOrderID + ",8)");
                     fastRs.MoveNext();
                 }
@@ -2675,7 +2675,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             else if (!oClientInfo.oDataConn.gbCommitTrans(oClientInfo))
             {
                 oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Abschließen der Transaktion"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorClientMessage, 0);
+                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Abschließen der Transaktion"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
             return lNewOrderID;
@@ -2777,12 +2777,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
             int lProductType;
 
             lProductType = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0),
-            0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+            0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             oPos.oMember.set_Prop("ProductType", (object)lProductType);
 
             oPos.oMember.set_Prop("IsResourceList", (object)dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)dorrador.Sys.Data.DataMethods.gsGetDBValueCache(oClientInfo,
-            "IsResourceList", "tdProductTypes", "ProductTypeID=" + lProductType, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem)));
+            "IsResourceList", "tdProductTypes", "ProductTypeID=" + lProductType, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)));
 
             if (!dorrador.Sys.Permissions.Editions.gbCheckDBEditions(oClientInfo, "WWS2") && !dorrador.Sys.Permissions.Editions.gbCheckDBEditions(oClientInfo, "WWS4"))
                 return true;
@@ -3074,19 +3074,19 @@ namespace dorrador.BusinessTasks.Sales.Orders
             int lPaymentCondition;
 
             lPaymentCondition = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PaymentConditions", "tdSalesOrderTypes", "OrderType=" + lSalesOrderType,
-            0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+            0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lPaymentCondition == 0)
                 lPaymentCondition = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PaymentCondition", "tdCustomerDivisionData", "CustomerID=" + lCustomerID + " AND DivisionNr=" +
-                lDivisionNr, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                lDivisionNr, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lPaymentCondition == 0)
                 lPaymentCondition = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PaymentConditions", "tdCustomers", "CustomerID=" +
-                lCustomerID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                lCustomerID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lPaymentCondition == 0)
                 lPaymentCondition = mlGetPaymentCondition(oClientInfo, dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CustomerGroup", "tdCustomers", "CustomerID=" + lCustomerID,
-                "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem), lDivisionNr);
+                "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData), lDivisionNr);
 
             return lPaymentCondition;
         }
@@ -3103,13 +3103,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
             string sDeliveryCondition = "";
 
             if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sDeliveryCondition)) sDeliveryCondition = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "DeliveryCondition", "tdCustomerDivisionData",
-            "CustomerID=" + lCustomerID + " AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+            "CustomerID=" + lCustomerID + " AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sDeliveryCondition)) sDeliveryCondition = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "DeliveryCondition", "tdCustomers", "CustomerID=" + lCustomerID,
-            "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+            "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sDeliveryCondition)) sDeliveryCondition = msGetDeliveryCondition(oClientInfo, dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CustomerGroup", "tdCustomers", "CustomerID=" + lCustomerID, "",
-            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem), lDivisionNr);
+            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData), lDivisionNr);
 
             return sDeliveryCondition;
 
@@ -3128,14 +3128,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sShipmentCondition))
                 sShipmentCondition = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ShipmentCondition", "tdCustomerDivisionData",
-                "CustomerID=" + lCustomerID + "" + " AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                "CustomerID=" + lCustomerID + "" + " AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sShipmentCondition))
                 sShipmentCondition = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ShipmentCondition", "tdCustomers", "CustomerID=" + lCustomerID, "",
-                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sShipmentCondition)) sShipmentCondition = msGetShipmentCondition(oClientInfo, dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CustomerGroup", "tdCustomers",
-            "CustomerID=" + lCustomerID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem), lDivisionNr);
+            "CustomerID=" + lCustomerID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData), lDivisionNr);
 
             return sShipmentCondition;
 
@@ -3218,24 +3218,24 @@ namespace dorrador.BusinessTasks.Sales.Orders
             while (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCustomerGroup))
             {
                 lPaymentCondition = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PaymentCondition", "tdCustomerGroupDivisionData", "CustomerGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sCustomerGroup) +
-                " AND DivisionNr=" + lDivisionNr, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                " AND DivisionNr=" + lDivisionNr, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lPaymentCondition != 0) break;
 
                 lPaymentCondition = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PaymentConditions", "tdCustomerGroups", "CustomerGroupName=" + dorrador.Sys.Data.Extensions.gs2Sql(sCustomerGroup),
-                0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lPaymentCondition != 0) break;
 
                 string sGroupTree = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + dorrador.Sys.Data.Extensions.gs2Sql(sCustomerGroup), "",
-                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (StringFunctions.Len(sGroupTree) < 10) break;
 
                 sGroupTree = StringFunctions.Left(sGroupTree, StringFunctions.Len(sGroupTree) - 5);
 
                 sCustomerGroup = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + dorrador.Sys.Data.Extensions.gs2Sql(sGroupTree),
-                "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             return lPaymentCondition;
 
@@ -3255,19 +3255,19 @@ namespace dorrador.BusinessTasks.Sales.Orders
             while (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCustomerGroup))
             {
                 sDeliveryCondition = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "DeliveryCondition", "tdCustomerGroupDivisionData", "CustomerGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sCustomerGroup) +
-                " AND DivisionNr=" + lDivisionNr, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                " AND DivisionNr=" + lDivisionNr, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sDeliveryCondition)) break;
 
                 string sGroupTree = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + dorrador.Sys.Data.Extensions.gs2Sql(sCustomerGroup), "",
-                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (Sys.Tools.StringFunctions.Len(sGroupTree) < 10) break;
 
                 sGroupTree = StringFunctions.Left(sGroupTree, StringFunctions.Len(sGroupTree) - 5);
 
                 sCustomerGroup = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + dorrador.Sys.Data.Extensions.gs2Sql(sGroupTree),
-                "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             }
             return sDeliveryCondition;
@@ -3288,19 +3288,19 @@ namespace dorrador.BusinessTasks.Sales.Orders
             while (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCustomerGroup))
             {
                 sShipmentCondition = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ShipmentCondition", "tdCustomerGroupDivisionData", "CustomerGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sCustomerGroup) +
-                " AND DivisionNr=" + lDivisionNr, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                " AND DivisionNr=" + lDivisionNr, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sShipmentCondition)) break;
 
                 string sGroupTree = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + dorrador.Sys.Data.Extensions.gs2Sql(sCustomerGroup), "",
-                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (Sys.Tools.StringFunctions.Len(sGroupTree) < 10) break;
 
                 sGroupTree = StringFunctions.Left(sGroupTree, StringFunctions.Len(sGroupTree) - 5);
 
                 sCustomerGroup = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + dorrador.Sys.Data.Extensions.gs2Sql(sGroupTree),
-                "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             }
             return sShipmentCondition;
@@ -3558,7 +3558,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             string sName, sAttrName, strAttrValue;
 
             string whereClause = "EntityID=" + lEntityID + " AND RecordID=" + lRecordID;
-            oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", whereClause, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+            oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", whereClause, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (!oRS.EOF)
             {
@@ -3571,7 +3571,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         strAttrValue = "AttributeName=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sName) + " AND AttributeEntity=3000";
                         sAttrName = "AttributeName=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sName) + " AND AttributeEntity=" + lEntityID;
                         if (dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "AttributeName", "tdAttributeTargets", strAttrValue,
-                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem) && dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "AttributeName", "tdAttributeTargets", sAttrName, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem))
+                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) && dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "AttributeName", "tdAttributeTargets", sAttrName, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                             oSalesOrder.oMember.set_Prop("Attribute_" + sName, (object)oField.Value);
                     }
                 }
@@ -3665,7 +3665,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         "tdProductProducts pp INNER JOIN tdProducts p ON p.ProductID = pp.SubProductID",
                         "pp.MainProductID=" + SOrderPos.oMember.get_lProp("ProductID", 0) +
                         " AND pp.RelationType=" + (int)dorrador.Sys.Main.PublicEnums.wfEnumProductProductsRelationTypes.wfProductProdRelTypeMandatory,
-                        "", "p.ProductNumber DESC", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                        "", "p.ProductNumber DESC", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (oRS.EOF)
                         {
                             SOrderPos.oMember.set_Prop("NoMandatoryProducts", (object)true);
@@ -3745,7 +3745,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             Recordset oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "SubProductID, Quantity, Unit", "tdProductProducts",
             "MainProductID=" + oMainPos.oMember.get_lProp("ProductID", 0) + " AND RelationType=" + (int)dorrador.Sys.Main.PublicEnums.wfEnumProductProductsRelationTypes.wfProductProdRelTypeMandatory,
-            "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+            "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Collection of mandatory subordinate products
             while (!oRS.EOF)
@@ -3856,9 +3856,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     if (lCostCenterProperty == 1 || lCostCenterProperty == 3)
                     {
-                        int lCostCenter = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostCenter", "tdCustomers", "CustomerID=" + oOrder.oMember.get_lProp("CustomerID", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                        int lCostCenter = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostCenter", "tdCustomers", "CustomerID=" + oOrder.oMember.get_lProp("CustomerID", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (lCostCenter == 0) lCostCenter = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostCenter", "tdDivisions", "DivisionID=" + oOrder.oMember.get_lProp("DivisionNr", 0),
-                        0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                        0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         oOrder.oMember.set_Prop("CostCenter", (object)lCostCenter);
                     }
 
@@ -3868,7 +3868,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         {
                             if (oPos.oMember.get_lProp("ProductID", 0) != 0)
                             {
-                                int lCostCenter = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostCenter", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                                int lCostCenter = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostCenter", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                                 oPos.oMember.set_Prop("CostCenter", (object)lCostCenter);
                             }
                         }
@@ -3876,7 +3876,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
                 else
                 {
-                    int lCostCenter = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostCenter", "tdProjects", "ProjectID=" + lProjectID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                    int lCostCenter = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostCenter", "tdProjects", "ProjectID=" + lProjectID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (lCostCenter != 0)
                     {
@@ -3908,7 +3908,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     if (lCostCenterProperty == 1 || lCostCenterProperty == 3)
                     {
                         int lCostObjective = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostObjective", "tdCustomers", "CustomerID=" + oOrder.oMember.get_lProp("CustomerID", 0),
-                        0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                        0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         oOrder.oMember.set_Prop("CostObjective", (object)lCostObjective);
                     }
 
@@ -3918,7 +3918,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         {
                             if (oPos.oMember.get_lProp("ProductID", 0) != 0)
                             {
-                                int lCostObjective = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostObjective", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                                int lCostObjective = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostObjective", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                                 oPos.oMember.set_Prop("CostObjective", (object)lCostObjective);
                             }
                         }
@@ -3926,7 +3926,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
                 else
                 {
-                    int lCostObjective = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostObjective", "tdProjects", "ProjectID=" + lProjectID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfSourceSystem);
+                    int lCostObjective = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostObjective", "tdProjects", "ProjectID=" + lProjectID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lCostObjective != 0)
                     {
                         if (lCostCenterProperty == 1 || lCostCenterProperty == 3)

@@ -193,7 +193,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 // When the source is an offer, its completed flags are cleared so that the copy
                 // does not start out completed.
-                if (DataMethods.gbGetDBValue(oClientInfo, "IsOffer", "tdSalesOrderTypes", "OrderType=" + cOrder.oMember.get_lProp("OrderType", 0), false, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB))
+                if (DataMethods.gbGetDBValue(oClientInfo, "IsOffer", "tdSalesOrderTypes", "OrderType=" + cOrder.oMember.get_lProp("OrderType", 0), false, DataEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     cOrder.oMember.set_Prop("OrderCompleted", 0);
                     cOrder.oMember.set_Prop("OrderCompleted1", 0);
@@ -260,7 +260,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
 
                 //Standardlager der Belegart für Konsignationsvorgänge
-                Recordset grsData = DataMethods.grsGetDBRecordset(oClientInfo, "DefaultWarehouse,TransformOrderDefaultWarehouse", "tdSalesOrderTypes", "OrderType=" + lOrderType, "", "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                Recordset grsData = DataMethods.grsGetDBRecordset(oClientInfo, "DefaultWarehouse,TransformOrderDefaultWarehouse", "tdSalesOrderTypes", "OrderType=" + lOrderType, "", "", DataEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (grsData.EOF == false)
                 {
@@ -348,7 +348,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 string sLanguage = cOrder.oMember.get_sProp("Language", "");
                 if (string.IsNullOrEmpty(sLdrText))
                     sText = SysMain.Dictionary.gsTranslateUserLanguage(oClientInfo, "aus", sLanguage) + " " +
-                            SysMain.Dictionary.gsTranslateUserLanguage(oClientInfo, cOrder.oMember.get_sProp("OrderTypeDesc", ""), sLanguage) + " " + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + CoreSysTools.DataTypeFunctions.glCInt(sSources[0]), "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB) + " " +
+                            SysMain.Dictionary.gsTranslateUserLanguage(oClientInfo, cOrder.oMember.get_sProp("OrderTypeDesc", ""), sLanguage) + " " + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + CoreSysTools.DataTypeFunctions.glCInt(sSources[0]), "", DataEnums.wfEnumDataSources.wfDataSourceData) + " " +
                                    SysMain.Dictionary.gsTranslateUserLanguage(oClientInfo, "vom", sLanguage) + " " +
                                    cOrder.oMember.get_dtProp("OrderDate", default(DateTime)).ToShortDateString() + ":";
                 else
@@ -365,7 +365,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                                                                       sLanguage), true);
                     sLdrText = CoreSysTools.StringFunctions.Replace(sLdrText, "$2",
                                                     DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders",
-                                                                    "OrderID=" + CoreSysTools.DataTypeFunctions.glCInt(sSources[0]), "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB), true);
+                                                                    "OrderID=" + CoreSysTools.DataTypeFunctions.glCInt(sSources[0]), "", DataEnums.wfEnumDataSources.wfDataSourceData), true);
                     sLdrText = CoreSysTools.StringFunctions.Replace(sLdrText, "$3",
                                                     cOrder.oMember.get_dtProp("OrderDate", default(DateTime)).ToShortDateString() + " ", true);
 
@@ -373,7 +373,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         sLdrText = CoreSysTools.StringFunctions.Replace(
                             sLdrText, "$ReferenceSign$",
                             DataMethods.gsGetDBValue(oClientInfo, "ReferenceSign",
-                                            "tdSalesOrders", "OrderID=" + CoreSysTools.DataTypeFunctions.glCInt(sSources[0]), "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB), true);
+                                            "tdSalesOrders", "OrderID=" + CoreSysTools.DataTypeFunctions.glCInt(sSources[0]), "", DataEnums.wfEnumDataSources.wfDataSourceData), true);
 
                     sLdrText = CoreSysTools.StringFunctions.Replace(sLdrText, "$4", cOrder.oMember.get_sProp("ReferenceText", "") + " ", true);
                     sLdrText = CoreSysTools.StringFunctions.Replace(sLdrText, "$5",
@@ -476,7 +476,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 //Kundennummer aus den Stammdaten
                 sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" +
-                            cOrder.oMember.get_lProp("CustomerID", 0), "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                            cOrder.oMember.get_lProp("CustomerID", 0), "", DataEnums.wfEnumDataSources.wfDataSourceData);
                 if (!string.IsNullOrEmpty(sCustomerNumber)) cOrder.oMember.set_Prop("CustomerNumber", sCustomerNumber);
 
                 //Vorhandene Referenztext-Position ermitteln
@@ -614,14 +614,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             sLdrText = SysMain.GeneralProperties.gsGetGeneralProperty(oClientInfo, "Sales_RefOrderText", null);
                             if (string.IsNullOrEmpty(sLdrText))
                                 sText = SysMain.Dictionary.gsTranslateUserLanguage(oClientInfo, "aus", sLanguage) + " " +
-                                        SysMain.Dictionary.gsTranslateUserLanguage(oClientInfo, cOrder2.oMember.get_sProp("OrderTypeDesc", ""), sLanguage) + " " + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + CoreSysTools.DataTypeFunctions.glCInt(sSources[i]), "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB) + " " +
+                                        SysMain.Dictionary.gsTranslateUserLanguage(oClientInfo, cOrder2.oMember.get_sProp("OrderTypeDesc", ""), sLanguage) + " " + DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + CoreSysTools.DataTypeFunctions.glCInt(sSources[i]), "", DataEnums.wfEnumDataSources.wfDataSourceData) + " " +
                                         SysMain.Dictionary.gsTranslateUserLanguage(oClientInfo, "vom", sLanguage) + " " +
                                         cOrder2.oMember.get_dtProp("OrderDate", default(DateTime)).ToShortDateString() + ":";
                             else
                             {
                                 sLdrText = SysMain.Dictionary.gsTranslateUserLanguage(oClientInfo, sLdrText, sLanguage);
                                 sLdrText = CoreSysTools.StringFunctions.Replace(sLdrText, "$1", SysMain.Dictionary.gsTranslateUserLanguage(oClientInfo, cOrder2.oMember.get_sProp("OrderTypeDesc", ""), sLanguage), true);
-                                sLdrText = CoreSysTools.StringFunctions.Replace(sLdrText, "$2", DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + CoreSysTools.DataTypeFunctions.glCInt(sSources[i]), "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB), true);
+                                sLdrText = CoreSysTools.StringFunctions.Replace(sLdrText, "$2", DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + CoreSysTools.DataTypeFunctions.glCInt(sSources[i]), "", DataEnums.wfEnumDataSources.wfDataSourceData), true);
 
                                 sLdrText = CoreSysTools.StringFunctions.Replace(sLdrText, "$3", cOrder2.oMember.get_dtProp("OrderDate", default(DateTime)).ToShortDateString() + " ", true);
 
@@ -629,7 +629,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                     sLdrText = CoreSysTools.StringFunctions.Replace(
                                         sLdrText, "$ReferenceSign$",
                                         DataMethods.gsGetDBValue(oClientInfo, "ReferenceSign",
-                                                        "tdSalesOrders", "OrderID=" + CoreSysTools.DataTypeFunctions.glCInt(sSources[i]), "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB), true);
+                                                        "tdSalesOrders", "OrderID=" + CoreSysTools.DataTypeFunctions.glCInt(sSources[i]), "", DataEnums.wfEnumDataSources.wfDataSourceData), true);
 
                                 sLdrText = CoreSysTools.StringFunctions.Replace(sLdrText, "$4", cOrder2.oMember.get_sProp("ReferenceText", "") + " ", true);
                                 sLdrText = CoreSysTools.StringFunctions.Replace(sLdrText, "$5",
@@ -966,7 +966,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                     // completed flag. Keep this order when changing the column
                                     // list.
                                     rsMainPos = DataMethods.grsGetDBRecordset(oClientInfo, sStateField + "," + sStateField2 + "," + sCompletedField, "tdSalesOrderMainPos",
-                                        "MainPositionID=" + oPos.oMember.get_lProp("MainPosID", 0), "", "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                                        "MainPositionID=" + oPos.oMember.get_lProp("MainPosID", 0), "", "", DataEnums.wfEnumDataSources.wfDataSourceData);
                                     if (!rsMainPos.EOF)
                                     {
                                         decimal cMainPosQuantity = 0;
@@ -1044,10 +1044,10 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                         " AND UserName=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser);
                                     // The temporary quantity table can veto a position. A missing
                                     // row returns false, which drops the position.
-                                    bUsePos = DataMethods.gbGetDBValue(oClientInfo, "UsePosition", "tsTempOrderQuantityS", sTempWhere, false, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                                    bUsePos = DataMethods.gbGetDBValue(oClientInfo, "UsePosition", "tsTempOrderQuantityS", sTempWhere, false, DataEnums.wfEnumDataSources.wfDataSourceData);
                                     if (bUsePos)
                                     {
-                                        decimal cSetQuantity = DataMethods.gcGetDBValue(oClientInfo, "SetQuantity", "tsTempOrderQuantityS", sTempWhere, 0, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                                        decimal cSetQuantity = DataMethods.gcGetDBValue(oClientInfo, "SetQuantity", "tsTempOrderQuantityS", sTempWhere, 0, DataEnums.wfEnumDataSources.wfDataSourceData);
                                         // SetQuantity is entered in the position unit and is
                                         // converted to the base unit before it is compared with
                                         // cQuantity, which is in base units.
@@ -1307,7 +1307,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                     // For example, with a procurement time of 5 days and a booking
                                     // date of the 1st, the date becomes the 6th, before shipment
                                     // time is added.
-                                    int DT = DataMethods.glGetDBValue(oClientInfo, "ProcurementTime", "tdProducts", "ProductID=" + anyPos1.oMember.get_lProp("ProductID", 0), 0, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                                    int DT = DataMethods.glGetDBValue(oClientInfo, "ProcurementTime", "tdProducts", "ProductID=" + anyPos1.oMember.get_lProp("ProductID", 0), 0, DataEnums.wfEnumDataSources.wfDataSourceData);
                                     dtN = oClientInfo.oClientProperties.dtBookingDate.AddDays(DT);
                                     break;
                                 case 2:
@@ -1341,7 +1341,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     cOrder.oMember.set_Prop("ShowDeliveryWeek", false);
                 }
                 //Vorgangsstatus wieder auf Standard einstellen
-                cOrder.oMember.set_Prop("ManualOrderState", DataMethods.glGetDBValue(oClientInfo, "StateID", "tdSalesOrderStates", "DefaultState<>0", 0, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB));
+                cOrder.oMember.set_Prop("ManualOrderState", DataMethods.glGetDBValue(oClientInfo, "StateID", "tdSalesOrderStates", "DefaultState<>0", 0, DataEnums.wfEnumDataSources.wfDataSourceData));
 
                 //Standardstatus der Belegart
                 if (oOrderType.lDefaultState != 0) cOrder.oMember.set_Prop("ManualOrderState", oOrderType.lDefaultState);
@@ -1359,7 +1359,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
 
                 //Mengenfaktor je Quellbelegart
-                if (DataMethods.gbDBExists(oClientInfo, "TypeOut", "tdSalesOrderTypeTypes", "TypeOut=" + lOrderType, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB))
+                if (DataMethods.gbDBExists(oClientInfo, "TypeOut", "tdSalesOrderTypeTypes", "TypeOut=" + lOrderType, DataEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     int lLastSrcType = -1;
                     int lMult = 1;
@@ -1372,9 +1372,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (lLastSrcType != anyPos.oMember.get_lProp("tmpSrcOrderType", 0))
                         {
                             lLastSrcType = anyPos.oMember.get_lProp("tmpSrcOrderType", 0);
-                            bHasMult = DataMethods.gbDBExists(oClientInfo, "TypeOut", "tdSalesOrderTypeTypes", "TypeOut=" + lOrderType + " AND TypeIn=" + lLastSrcType, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                            bHasMult = DataMethods.gbDBExists(oClientInfo, "TypeOut", "tdSalesOrderTypeTypes", "TypeOut=" + lOrderType + " AND TypeIn=" + lLastSrcType, DataEnums.wfEnumDataSources.wfDataSourceData);
 
-                            if (bHasMult) lMult = DataMethods.glGetDBValue(oClientInfo, "QuantityMult", "tdSalesOrderTypeTypes", "TypeOut=" + lOrderType + " AND TypeIn=" + lLastSrcType, 0, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                            if (bHasMult) lMult = DataMethods.glGetDBValue(oClientInfo, "QuantityMult", "tdSalesOrderTypeTypes", "TypeOut=" + lOrderType + " AND TypeIn=" + lLastSrcType, 0, DataEnums.wfEnumDataSources.wfDataSourceData);
                         }
                         // The multiplier changes Quantity only, not BaseQuantity. For example, a
                         // multiplier of -1 from a source type turns 5 into -5.
@@ -1493,7 +1493,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 " ) ON SRPos.ReferencePosID=RPos.OrderPosID ", "LPos.OrderID=" + lOrderID,
                 "LPos.OrderPosID, LPos.BaseQuantity   HAVING " +
                 " (LPos.BaseQuantity > SUM(ISNULL(RPos.BaseQuantity,0))-SUM(ISNULL(SRPos.BaseQuantity,0))) OR (SUM(ISNULL(RPos.BaseQuantity,0)) =0 AND LPos.BaseQuantity<>0)",
-                "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                "", DataEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rsData.EOF)
             {
@@ -1516,7 +1516,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         public static decimal gcGetOpenPosQuantity(ClientInfo oClientInfo, int lOrderID, int lPosID)
         {
             // lOrderID 0 means "look it up from the position".
-            if (lOrderID == 0) lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + lPosID, 0, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+            if (lOrderID == 0) lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + lPosID, 0, DataEnums.wfEnumDataSources.wfDataSourceData);
 
             //Nur die Unterbelege der Folgebelegarten berücksichtigen
             string sOrderList = gsGetOrderTargetTypes(oClientInfo, lOrderID);
@@ -1536,7 +1536,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 "tdSalesOrderPos as RPos " +
                 "      INNER JOIN tdSalesOrders as ROrder ON RPos.OrderID = ROrder.OrderID",
                                          "RPos.ReferencePosID=" + lPosID + " AND " + sQuery, 0,
-                                         DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                                         DataEnums.wfEnumDataSources.wfDataSourceData);
 
             return gcGetOpenPosQuantity;
         }
@@ -1570,7 +1570,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             oOrderType = new SalesOrderType();
             lngOrderType = DataMethods.glGetDBValue(oClientInfo, "OrderType", "tdSalesOrders", "OrderID=" + lOrderID,
-                0, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                0, DataEnums.wfEnumDataSources.wfDataSourceData);
 
             if (oOrderType.gbInit(oClientInfo, lngOrderType) == false)
             {
@@ -1596,7 +1596,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 
             rsData = DataMethods.grsGetDBRecordset(oClientInfo, "OrderType", "tdSalesOrderTypes",
-                sWher, "", "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                sWher, "", "", DataEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rsData.EOF)
             {
@@ -1627,7 +1627,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             string sWher = "IsOffer=-1 OR (StateOutput>=" + oOrderType.lStateInput + " AND StateOutput<" + (oOrderType.lStateInput * 2) + ")";
 
             rsData = DataMethods.grsGetDBRecordset(oClientInfo, "OrderType", "tdSalesOrderTypes",
-                sWher, "", "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                sWher, "", "", DataEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rsData.EOF)
             {
@@ -1648,7 +1648,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             string sWher = "StateOutput<0";
 
             Recordset rsData = DataMethods.grsGetDBRecordset(oClientInfo, "OrderType", "tdSalesOrderTypes", sWher, "",
-                "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                "", DataEnums.wfEnumDataSources.wfDataSourceData);
 
             string gsGetOrderTypesNeg = "";
             while (!rsData.EOF)
@@ -1693,7 +1693,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             //Nummernkreis
             rsData = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdOrderNumberRanges",
-                "NumberRange=" + DataTools.gsStr2Sql(oOrderType.sNumberRange), "", "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                "NumberRange=" + DataTools.gsStr2Sql(oOrderType.sNumberRange), "", "", DataEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rsData.EOF) return "";
 
@@ -1833,7 +1833,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     //$4 = Kürzel der Niederlassung
                     string divInitials = DataMethods.gsGetDBValue(oClientInfo, "DivisionInitials", "tdDivisions",
                                                          "DivisionID=" + oSalesOrder.oMember.get_lProp("DivisionNr", 0), "",
-                                                         DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                                                         DataEnums.wfEnumDataSources.wfDataSourceData);
                     sFreeNumberScheme = StringFunctions.Replace(sFreeNumberScheme, "$4", divInitials, true);
                 }
 
@@ -1848,7 +1848,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                                         "tdOrderNumberRangeNumbers",
                                                         "NumberRange=" + oOrderType.sNumberRange.gs2Sql() +
                                                         " AND FiscalYear<>" + lYear + " AND DivisionNr=" + lDivision, 0,
-                                                        DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                                                        DataEnums.wfEnumDataSources.wfDataSourceData);
                     if (iLst >= lOrderNumber)
                     {
                         lOrderNumber = iLst + 1;
@@ -1887,7 +1887,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 
             rsData = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdOrderNumberRanges",
-                "NumberRange=" + sNumberRange.gs2Sql(), "", "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                "NumberRange=" + sNumberRange.gs2Sql(), "", "", DataEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rsData.EOF) return "";
 
@@ -1986,7 +1986,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     string divInitials = DataMethods.gsGetDBValue(oClientInfo, "DivisionInitials", "tdDivisions",
                                                   "DivisionID="
                                                    + lDivision, "",
-                                                  DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                                                  DataEnums.wfEnumDataSources.wfDataSourceData);
                     sFreeNumberScheme = StringFunctions.Replace(sFreeNumberScheme, "$4", divInitials, true);
                 }
             }
@@ -2034,11 +2034,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
         {
             SalesOrderType oOrderType = new SalesOrderType();
 
-            lOrderType = DataMethods.glGetDBValue(oClientInfo, "OrderType", "tdSalesOrders", "OrderID=" + lOrderID, 0, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+            lOrderType = DataMethods.glGetDBValue(oClientInfo, "OrderType", "tdSalesOrders", "OrderID=" + lOrderID, 0, DataEnums.wfEnumDataSources.wfDataSourceData);
             if (oOrderType.gbInit(oClientInfo, lOrderType) == false)
                 return;
             bOffer = oOrderType.bIsOffer;
-            bComplete = DataMethods.glGetDBValue(oClientInfo, "Completed", "tdSalesOrders", "OrderID=" + lOrderID, 0, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB) != 0;
+            bComplete = DataMethods.glGetDBValue(oClientInfo, "Completed", "tdSalesOrders", "OrderID=" + lOrderID, 0, DataEnums.wfEnumDataSources.wfDataSourceData) != 0;
             bReverse = oOrderType.lStateOutput < 0;
             bReverseDelivery = oOrderType.lStateOutput == -2;
 
@@ -2132,7 +2132,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "sop.OrderPosID, sop.BaseQuantity", "tdSalesOrderPos sop  INNER JOIN tdSalesOrders so ON so.OrderID=sop.OrderID INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType",
                                                                         "sop.ReferencePosID=" + lID + " AND sot.StateOutput=4", "", "",
-                                                                        DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                                                                        DataEnums.wfEnumDataSources.wfDataSourceData);
             decimal cQ = 0;
             while (!rs.EOF)
             {
@@ -2143,7 +2143,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 //ggf. Korrekturmenge für diese Pos herausrechnen.
                 cQ -= DataMethods.gcGetDBValue(oClientInfo, "SUM(sop.BaseQuantity)", "tdSalesOrderPos sop  INNER JOIN tdSalesOrders so ON so.OrderID=sop.OrderID INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType",
                                                 "sop.ReferencePosID=" + rs.get_Item("OrderPosID").lValue + " AND sot.StateOutput=-4", 0,
-                                                DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                                                DataEnums.wfEnumDataSources.wfDataSourceData);
                 rs.MoveNext();
             }
             return cQ;
@@ -2385,7 +2385,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             foreach (int lOrderID in orderIDSet)
             {
                 int lOutputState = DataMethods.glGetDBValuePQ(oClientInfo, "sot.StateOutput", "tdSalesOrders so INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType",
-                    "so.OrderID=@OrderID", new QueryParams("OrderID", lOrderID), 0, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                    "so.OrderID=@OrderID", new QueryParams("OrderID", lOrderID), 0, DataEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lOutputState == 1)
                 {
@@ -2412,7 +2412,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             //Schlussrechnung über alle Positionen des Auftrags?
             if (lCommonReference != 0)
             {
-                bFinalInvoiceAllPos = DataMethods.gbGetDBValuePQ(oClientInfo, "FinalInvoiceAllPos", "tdSalesOrders", "OrderID=@OrderID", new QueryParams("OrderID", lCommonReference), false, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                bFinalInvoiceAllPos = DataMethods.gbGetDBValuePQ(oClientInfo, "FinalInvoiceAllPos", "tdSalesOrders", "OrderID=@OrderID", new QueryParams("OrderID", lCommonReference), false, DataEnums.wfEnumDataSources.wfDataSourceData);
 
                 // The confirmation replaces the collected deliveries. Invoices are still appended
                 // below.
@@ -2429,7 +2429,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             {
 
                 int lOutputState = DataMethods.glGetDBValuePQ(oClientInfo, "sot.StateOutput", "tdSalesOrders so INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType",
-                   "so.OrderID=@OrderID", new QueryParams("OrderID", lOrderID), 0, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                   "so.OrderID=@OrderID", new QueryParams("OrderID", lOrderID), 0, DataEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lOutputState == 1)
                 {
@@ -2472,7 +2472,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             {
                 int lSrcOrderID = orderPos.oMember.get_lProp("tmpSrcOrderID", 0);
                 int lOutputState = DataMethods.glGetDBValuePQ(oClientInfo, "sot.StateOutput", "tdSalesOrders so INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType"
-                    , "so.OrderID=@OrderID", new QueryParams("OrderID", lSrcOrderID), 0, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                    , "so.OrderID=@OrderID", new QueryParams("OrderID", lSrcOrderID), 0, DataEnums.wfEnumDataSources.wfDataSourceData);
 
                 //Vorgehen je nach Einstellung
                 if (!bFinalInvoiceAllPos && (Math.Abs(lOutputState) & 6) == 6)
@@ -2536,7 +2536,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             tQuery = "sot.Fincancials = -4 AND so.CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID", 0) + " AND sop.MainPosID IN (" + posMainPos + ")";
             if (DataMethods.gbDBExists(oClientInfo, "so.OrderID ", "tdSalesOrders so INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType INNER JOIN tdSalesOrderPos sop ON so.OrderID=sop.OrderID ",
-                tQuery, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB))
+                tQuery, DataEnums.wfEnumDataSources.wfDataSourceData))
             {
                 oClientInfo.oErrors.bAdd(SysMain.Dictionary.gsTranslate(oClientInfo, "Für diesen Vorgang wurde bereits eine Schlußrechnung erzeugt. Bitte ändern Sie diese bei Bedarf manuell."));
                 return false;
@@ -2574,7 +2574,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                         "tdSalesOrders so" +
                                          " INNER JOIN tdSalesOrderTypes sot ON so.OrderType = sot.OrderType" +
                                          " INNER JOIN tdSalesOrderTaxes tax ON so.OrderID = tax.OrderID", tQuery, "", "so.OrderNumber",
-                                         DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                                         DataEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsData.EOF)
             {
                 int lOpenItemID = 0;
@@ -2584,7 +2584,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 Recordset rsPmnts = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID,TaxKey,SumPayedInternal,SumPayed,CurrUnit,SumCashDiscount,SumCashDiscountInternal",
                     "tdOpenItemsDebtMain", "OpenItemNr=" + rsData.get_Item("OrderNumber").sValue.gs2Sql() + " AND (CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID", 0)
-                    + "   OR CustomerID=" + oSalesOrder.oMember.get_lProp("InvoiceTo", 0) + ")", "", "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                    + "   OR CustomerID=" + oSalesOrder.oMember.get_lProp("InvoiceTo", 0) + ")", "", "", DataEnums.wfEnumDataSources.wfDataSourceData);
                 if (!rsPmnts.EOF)
                 {
 
@@ -2796,7 +2796,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             // so the sum is the net quantity on consignment for the main position.
             sColumn = "SUM(sop.BaseQuantity * -1 * SIGN(sot.WarehouseStock))";
 
-            return DataMethods.gcGetDBValue(oClientInfo, sColumn, sTabls, sWhere, 0, DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+            return DataMethods.gcGetDBValue(oClientInfo, sColumn, sTabls, sWhere, 0, DataEnums.wfEnumDataSources.wfDataSourceData);
         }
 
 
@@ -2855,7 +2855,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             FastRecordset rsTmpR = DataMethods.gfrsGetFastRecordset(oClientInfo, "ai.IdentGroupID", "tdStockReservationPosAssignments a " +
                 " INNER JOIN tdStockReservationPosAssignIdents ai ON a.ReservationPosAssignID=ai.ReservationPosAssignID",
                 " a.ReservationPosID=" + oPos.oMember.get_lProp("ReservationPosID", 0) + " AND a.VariantID=" + oVar.oMember.get_lProp("VariantID", 0),
-                "", "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                "", "", DataEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsTmpR.EOF)
             {
                 oVar.SerialNumbers.Add(rsTmpR[0].lValue, "", -1, -1);
@@ -2889,7 +2889,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     "tdStockReservationPosAssignments a ",
                     " a.ReservationPosID=" +
                     oPos.oMember.get_lProp("ReservationPosID", 0),
-                    "", "", DataEnums.wfEnumDataSources.wfDataSourceTransactionDB);
+                    "", "", DataEnums.wfEnumDataSources.wfDataSourceData);
             while (!rs.EOF)
             {
                 bFound = false;

@@ -40,17 +40,17 @@ namespace dorrador.BusinessTasks.Sales.Orders
         {
             // A product whose state is 0, or whose ID is 0, is never locked. The lock flag is
             // looked up per state.
-            bool bError = DataMethods.gbGetDBValue(oClientInfo, "SalesOfferLock", "tdProductStates", ("StateID=" + lProductState.ToString()), false, PublicEnums.wfEnumDataSources.wfDBDataSource);
+            bool bError = DataMethods.gbGetDBValue(oClientInfo, "SalesOfferLock", "tdProductStates", ("StateID=" + lProductState.ToString()), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (bError)
             {
                 // The message is taken from the first source that has text: the product's own
                 // state text, then the state's lock text, then a generic text built from the state
                 // name.
-                string sMessage = DataMethods.gsGetDBValue(oClientInfo, "ProductStateText", "tdProducts", ("ProductID=" + lProductID.ToString()), "", PublicEnums.wfEnumDataSources.wfDBDataSource);
-                if (sMessage.bIsNullOrEmpty()) sMessage = DataMethods.gsGetDBValue(oClientInfo, "SalesOfferLockDesc", "tdProductStates", ("StateID=" + lProductState.ToString()), "", PublicEnums.wfEnumDataSources.wfDBDataSource);
+                string sMessage = DataMethods.gsGetDBValue(oClientInfo, "ProductStateText", "tdProducts", ("ProductID=" + lProductID.ToString()), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (sMessage.bIsNullOrEmpty()) sMessage = DataMethods.gsGetDBValue(oClientInfo, "SalesOfferLockDesc", "tdProductStates", ("StateID=" + lProductState.ToString()), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (sMessage.bIsNullOrEmpty()) 
                 {
-                    sMessage = DataMethods.gsGetDBValue(oClientInfo, "StateDesc", "tdProductStates", ("StateID=" + lProductState.ToString()), "", PublicEnums.wfEnumDataSources.wfDBDataSource);
+                    sMessage = DataMethods.gsGetDBValue(oClientInfo, "StateDesc", "tdProductStates", ("StateID=" + lProductState.ToString()), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     sMessage = "Der Artikel hat den Status " + sMessage + " und ist für diese Belegart gesperrt.";
                 }
 
@@ -92,14 +92,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
         if (lProductState != 0)
         {
-            bool bError = DataMethods.gbGetDBValue(oClientInfo, "SalesOrderLock", "tdProductStates", ("StateID=" + lProductState.ToString()), false, PublicEnums.wfEnumDataSources.wfDBDataSource);
+            bool bError = DataMethods.gbGetDBValue(oClientInfo, "SalesOrderLock", "tdProductStates", ("StateID=" + lProductState.ToString()), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (bError)
             {
-                string sMessage = DataMethods.gsGetDBValue(oClientInfo, "ProductStateText", "tdProducts", ("ProductID=" + lProductID.ToString()), "", PublicEnums.wfEnumDataSources.wfDBDataSource);
-                if (sMessage.bIsNullOrEmpty()) sMessage = DataMethods.gsGetDBValue(oClientInfo, "SalesOrderLockDesc", "tdProductStates", ("StateID=" + lProductState.ToString()), "", PublicEnums.wfEnumDataSources.wfDBDataSource);
+                string sMessage = DataMethods.gsGetDBValue(oClientInfo, "ProductStateText", "tdProducts", ("ProductID=" + lProductID.ToString()), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (sMessage.bIsNullOrEmpty()) sMessage = DataMethods.gsGetDBValue(oClientInfo, "SalesOrderLockDesc", "tdProductStates", ("StateID=" + lProductState.ToString()), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (sMessage.bIsNullOrEmpty()) 
                 {
-                    sMessage = DataMethods.gsGetDBValue(oClientInfo, "StateDesc", "tdProductStates", ("StateID=" + lProductState.ToString()), "", PublicEnums.wfEnumDataSources.wfDBDataSource);
+                    sMessage = DataMethods.gsGetDBValue(oClientInfo, "StateDesc", "tdProductStates", ("StateID=" + lProductState.ToString()), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     sMessage = "Der Artikel hat den Status " + sMessage + " und ist für diese Belegart gesperrt.";
                 }
 
@@ -139,14 +139,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
         if (lProductState != 0)
         {
-            bool bError = DataMethods.gbGetDBValue(oClientInfo, "SalesDeliveryLock", "tdProductStates", ("StateID=" + lProductState.ToString()), false, PublicEnums.wfEnumDataSources.wfDBDataSource);
+            bool bError = DataMethods.gbGetDBValue(oClientInfo, "SalesDeliveryLock", "tdProductStates", ("StateID=" + lProductState.ToString()), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (bError)
             {
-                string sMessage = DataMethods.gsGetDBValue(oClientInfo, "ProductStateText", "tdProducts", ("ProductID=" + lProductID.ToString()), "", PublicEnums.wfEnumDataSources.wfDBDataSource);
-                if (sMessage.bIsNullOrEmpty()) sMessage = DataMethods.gsGetDBValue(oClientInfo, "SalesDeliveryLockDesc", "tdProductStates", ("StateID=" + lProductState.ToString()), "", PublicEnums.wfEnumDataSources.wfDBDataSource);
+                string sMessage = DataMethods.gsGetDBValue(oClientInfo, "ProductStateText", "tdProducts", ("ProductID=" + lProductID.ToString()), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (sMessage.bIsNullOrEmpty()) sMessage = DataMethods.gsGetDBValue(oClientInfo, "SalesDeliveryLockDesc", "tdProductStates", ("StateID=" + lProductState.ToString()), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (sMessage.bIsNullOrEmpty()) 
                 {
-                    sMessage = DataMethods.gsGetDBValue(oClientInfo, "StateDesc", "tdProductStates", ("StateID=" + lProductState.ToString()), "", PublicEnums.wfEnumDataSources.wfDBDataSource);
+                    sMessage = DataMethods.gsGetDBValue(oClientInfo, "StateDesc", "tdProductStates", ("StateID=" + lProductState.ToString()), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     sMessage = "Der Artikel hat den Status " + sMessage + " und ist für diese Belegart gesperrt.";
                 }
 
@@ -174,7 +174,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 		{
 			string sFilter = ("DivisionNr=" + oSalesOrder.oMember.lProp("DivisionNr", 0).ToString() +
 			                  " AND OrderType=" + oSalesOrder.oMember.lProp("OrderType", 0).ToString());
-			FastRecordset frsResult = DataMethods.gfrsGetFastRecordset(oClientInfo, "IsForbidden,TargetDivision", "tdSalesOrderTypeDivisions", sFilter, "", "", PublicEnums.wfEnumDataSources.wfDBDataSource);
+			FastRecordset frsResult = DataMethods.gfrsGetFastRecordset(oClientInfo, "IsForbidden,TargetDivision", "tdSalesOrderTypeDivisions", sFilter, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (frsResult.EOF) return true;
 		
@@ -253,7 +253,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				int lOrderID = oSalesOrder.oMember.lProp("OrderID", 0);
 				int lOrderPosID = oSalesPos.oMember.lProp("OrderPosID", 0);
 
-				bool bInsert = !DataMethods.gbDBExists(oClientInfo, "OrderPosID", "tdSalesOrderPos", ("OrderPosID=" + lOrderPosID.ToString()), PublicEnums.wfEnumDataSources.wfDBDataSource);
+				bool bInsert = !DataMethods.gbDBExists(oClientInfo, "OrderPosID", "tdSalesOrderPos", ("OrderPosID=" + lOrderPosID.ToString()), PublicEnums.wfEnumDataSources.wfDataSourceData);
 				// A position that was never stored and is already marked deleted needs no database
 				// work. Returning here also leaves it in oSalesOrder.Positions.
 				if (bInsert && oSalesPos.oMember.lProp("PosDeleted", 0) != 0)  
@@ -329,7 +329,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 					// The filter 1=2 returns no rows. It only loads the column layout, so
 					// PosNumber can be cut to its column size and the insert can be built from
 					// matching members.
-					Recordset rstPos = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdSalesOrderPos", "1=2", "", "", PublicEnums.wfEnumDataSources.wfDBDataSource);
+					Recordset rstPos = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdSalesOrderPos", "1=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					oSalesPos.oMember["PosNumber"] = StringFunctions.Left(oSalesPos.oMember.sProp("PosNumber", ""), rstPos["PosNumber"].Size);
 					DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oSalesPos.oMember, rstPos, "DivisionNr,OrderID", ref sSql, ref sSqlValues);
 					rstPos.Close();
@@ -342,7 +342,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				{
 					string sSqlValues = "";
 
-					Recordset rstPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDBDataSource);
+					Recordset rstPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					oSalesPos.oMember["PosNumber"] = StringFunctions.Left(oSalesPos.oMember.sProp("PosNumber", ""), rstPos["PosNumber"].Size);
 					// DivisionNr and OrderID are passed to the update builder as in the insert. An
 					// empty result means nothing to write, so no UPDATE is sent.

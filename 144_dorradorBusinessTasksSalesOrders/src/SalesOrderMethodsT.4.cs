@@ -44,7 +44,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   return bReturnn;
               // The product type is refreshed from the product record so the IsStock check below
               // uses the current value, not whatever was stored on the line.
-              oSalesPos.oMember.set_Prop("ProductType", DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts", "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString(), 0, PublicEnums.wfEnumDataSources.PrimaryIfHasMirror));
+              oSalesPos.oMember.set_Prop("ProductType", DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts", "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
               // Lines flagged as combinations are delegated entirely to the combination routine,
               // which books their components.
               if (oSalesPos.oMember.get_lProp("CombinationsMark") == 1)
@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   return mbSavePositionStockComb;
               }
               bResult = true;
-              if (DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + oSalesPos.oMember.get_lProp("ProductType").ToString(), "", PublicEnums.wfEnumDataSources.PrimaryIfHasMirror)) == 0)
+              if (DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + oSalesPos.oMember.get_lProp("ProductType").ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData)) == 0)
                   return bReturnn;
               // A line whose current and previously booked quantities are both zero has nothing to
               // book or reverse.
@@ -64,10 +64,10 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   // Only when no reservation is set yet: the oldest open reservation for this
                   // customer address and product is attached, ordered by ReservationPosID.
                   if (Editions.gbCheckDBEditions(oClientInfo, "WWS2048") && oSalesPos.oMember.get_lProp("ReservationPosID") == 0 && GeneralProperties.gbGetGeneralProperty(oClientInfo, "ReservationSalesOrdersUseAddresses", false))
-                      oSalesPos.oMember.set_Prop("ReservationPosID", DataMethods.glGetDBValue(oClientInfo, "ReservationPosID", "tdStockReservationPositions", "IsCompleted=0 AND RelReferenceEntityID=1000 AND RelReferenceID=" + oSalesOrder.oMember.get_lProp("AddressID").ToString() + " AND ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString() + " ORDER BY ReservationPosID", 0, PublicEnums.wfEnumDataSources.PrimaryIfHasMirror));
+                      oSalesPos.oMember.set_Prop("ReservationPosID", DataMethods.glGetDBValue(oClientInfo, "ReservationPosID", "tdStockReservationPositions", "IsCompleted=0 AND RelReferenceEntityID=1000 AND RelReferenceID=" + oSalesOrder.oMember.get_lProp("AddressID").ToString() + " AND ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString() + " ORDER BY ReservationPosID", 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
                   // A StockPosID pointing at a movement that no longer exists is cleared, so the
                   // line is treated as never booked rather than failing on removal.
-                  if (oSalesPos.oMember.get_lProp("StockPosID") != 0 && !DataMethods.gbDBExists(oClientInfo, "PosID", "tdStockSessionPos", "PosID=" + oSalesPos.oMember.get_lProp("StockPosID").ToString(), PublicEnums.wfEnumDataSources.PrimaryIfHasMirror))
+                  if (oSalesPos.oMember.get_lProp("StockPosID") != 0 && !DataMethods.gbDBExists(oClientInfo, "PosID", "tdStockSessionPos", "PosID=" + oSalesPos.oMember.get_lProp("StockPosID").ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                       oSalesPos.oMember.set_Prop("StockPosID", 0);
                   // A deleted line that was never booked needs no reversal.
                   if (oSalesPos.oMember.get_lProp("PosDeleted") != 0 && oSalesPos.oMember.get_lProp("StockPosID") == 0)
@@ -130,8 +130,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   // is always rebooked.
                   if (!bReturn && oSalesPos.oMember.get_lProp("StockPosID") != 0)
                   {
-                      int lSourceID = DataMethods.glGetDBValue(oClientInfo, "SourceWarehouseID", "tdStockSessionPos", "PosID=" + oSalesPos.oMember.get_lProp("StockPosID").ToString(), 0, PublicEnums.wfEnumDataSources.PrimaryIfHasMirror);
-                      int lTargetID = DataMethods.glGetDBValue(oClientInfo, "TargetWarehouseID", "tdStockSessionPos", "PosID=" + oSalesPos.oMember.get_lProp("StockPosID").ToString(), 0, PublicEnums.wfEnumDataSources.PrimaryIfHasMirror);
+                      int lSourceID = DataMethods.glGetDBValue(oClientInfo, "SourceWarehouseID", "tdStockSessionPos", "PosID=" + oSalesPos.oMember.get_lProp("StockPosID").ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                      int lTargetID = DataMethods.glGetDBValue(oClientInfo, "TargetWarehouseID", "tdStockSessionPos", "PosID=" + oSalesPos.oMember.get_lProp("StockPosID").ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                       if (lSourceID != 0)
                       {
                           if (lSourceID != oStockSessionPos.oProperties.get_lProp("SourceWarehouseID"))
@@ -151,7 +151,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   // or, failing those, the serial numbers differ from the stored movement.
                   if (!bReturn && oSalesPos.oMember.get_lProp("StockPosID") != 0 && oSalesPos.Variants.Count() > 0)
                   {
-                      decimal cQuantity = DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdStockSessionPos", "PosID=" + oSalesPos.oMember.get_lProp("StockPosID").ToString(), 0m, PublicEnums.wfEnumDataSources.PrimaryIfHasMirror);
+                      decimal cQuantity = DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdStockSessionPos", "PosID=" + oSalesPos.oMember.get_lProp("StockPosID").ToString(), 0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
                       if (cQuantity != oSalesPos.oMember.get_cProp("Quantity") || mbCheckVariantChange(oClientInfo, oSalesPos))
                           bReturn = true;
                       if (!bReturn && oSalesPos.oMember.get_bProp("HasSerialNumbers"))
@@ -279,7 +279,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                       if (oStockSessionPos.oProperties.get_lProp("PosID") != 0)
                       {
                           oSalesPos.oMember.set_Prop("StockPosID", (object)oStockSessionPos.oProperties.get_lProp("PosID"));
-                          bool bFromStock = DataMethods.gbGetDBValue(oClientInfo, "SalesValuationPriceFromStock", "tdProducts", "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString(), false, PublicEnums.wfEnumDataSources.PrimaryIfHasMirror);
+                          bool bFromStock = DataMethods.gbGetDBValue(oClientInfo, "SalesValuationPriceFromStock", "tdProducts", "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString(), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
                           // With valuation price from stock, the price actually booked on the
                           // movement is converted back to the line's unit and internal revenue is
                           // recalculated. This cannot be combined with save-on-warning mode, so
@@ -296,8 +296,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                   return false;
                               }
 
-                              decimal cPrice = DataMethods.gcGetDBValue(oClientInfo, "Price", "tdStockSessionPos WITH (NOLOCK)", "PosID=" + oStockSessionPos.oProperties.get_lProp("PosID").ToString(), 0m, PublicEnums.wfEnumDataSources.PrimaryIfHasMirror);
-                              string sUnit = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdStockSessionPos WITH (NOLOCK)", "PosID=" + oStockSessionPos.oProperties.get_lProp("PosID").ToString(), "", PublicEnums.wfEnumDataSources.PrimaryIfHasMirror);
+                              decimal cPrice = DataMethods.gcGetDBValue(oClientInfo, "Price", "tdStockSessionPos WITH (NOLOCK)", "PosID=" + oStockSessionPos.oProperties.get_lProp("PosID").ToString(), 0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                              string sUnit = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdStockSessionPos WITH (NOLOCK)", "PosID=" + oStockSessionPos.oProperties.get_lProp("PosID").ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                               decimal cConversion = 0m;
                               bool bConversionIsQuotient = false;
                               ProductUnit.gbGetUnitConversion(oClientInfo, oSalesPos.oMember.get_lProp("ProductID"), ref cConversion, ref bConversionIsQuotient, sUnit);
@@ -352,7 +352,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   // Only outgoing order types warn, and only when the Sales_StockWarning property
                   // is set and the stock has dropped below its notification level. The warning is
                   // appended but does not fail the save.
-                  if (oType.lWarehouseStock < 0 && GeneralProperties.glGetGeneralProperty(oClientInfo, "Sales_StockWarning", (object)0, 0, 0) != 0 && 0m > DataMethods.gcGetDBValue(oClientInfo, "Stock-StockNotification", "tdProducts", "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString(), 0m, PublicEnums.wfEnumDataSources.PrimaryIfHasMirror))
+                  if (oType.lWarehouseStock < 0 && GeneralProperties.glGetGeneralProperty(oClientInfo, "Sales_StockWarning", (object)0, 0, 0) != 0 && 0m > DataMethods.gcGetDBValue(oClientInfo, "Stock-StockNotification", "tdProducts", "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString(), 0m, PublicEnums.wfEnumDataSources.wfDataSourceData))
                   {
                       string text2 = Dictionary.gsTranslate(oClientInfo, "Position $1 ( $2, $3 ): Meldebestand unterschritten");
                       text2 = StringFunctions.Replace(text2, "$1", DataTypeFunctions.gsCStr(oSalesPos.oMember.get_lProp("PosNumber")), true);

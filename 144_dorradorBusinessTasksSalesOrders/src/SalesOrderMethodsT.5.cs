@@ -381,8 +381,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                     // Reads from the primary data source without locks, so the
                                     // price written in the same save by bSavePositionDirect is
                                     // visible here.
-                                    Decimal cPrice = DataMethods.gcGetDBValue(oClientInfo, "Price", "tdStockSessionPos WITH (NOLOCK)", "PosID=" + oStockPos.oProperties.GetlProp("PosID", 0).ToString(), decimal.Zero, wfEnumDataSources.Primary);
-                                    string cUnit = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdStockSessionPos WITH (NOLOCK)", "PosID=" + oStockPos.oProperties.GetlProp("PosID", 0).ToString(), "", wfEnumDataSources.Primary);
+                                    Decimal cPrice = DataMethods.gcGetDBValue(oClientInfo, "Price", "tdStockSessionPos WITH (NOLOCK)", "PosID=" + oStockPos.oProperties.GetlProp("PosID", 0).ToString(), decimal.Zero, wfEnumDataSources.wfDataSourceData);
+                                    string cUnit = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdStockSessionPos WITH (NOLOCK)", "PosID=" + oStockPos.oProperties.GetlProp("PosID", 0).ToString(), "", wfEnumDataSources.wfDataSourceData);
                                     Decimal cUnitConversion;
                                     cUnitConversion = 0m;
                                     Boolean bUnitConversionDivide = false;

@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // nothing of its own. The other lines on the same main position are still summed
                 // below.
                 if (bDeleted) cQuantity = 0;
-                else if (DataMethods.gbGetDBValue(oClientInfo, "ProductPlanningLock", "tdSalesOrderStates", "StateID =" + oSalesOrder.oMember.get_lProp("ManualOrderState", 0), false, PublicEnums.wfEnumDataSources.wfDataSourceLocal))
+                else if (DataMethods.gbGetDBValue(oClientInfo, "ProductPlanningLock", "tdSalesOrderStates", "StateID =" + oSalesOrder.oMember.get_lProp("ManualOrderState", 0), false, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     cQuantity = 0;
                 }
@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // rebuilt. They are deleted only when a row of that kind exists.
                 sSQL = "MainPosID=" + lMainPosID + " AND PlanningType=0 AND IsConfirmed<>0";
 
-                lOrderPosID = DataMethods.glGetDBValue(oClientInfo, "OrderPosID", "tdProductPlanning", sSQL, 0, PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+                lOrderPosID = DataMethods.glGetDBValue(oClientInfo, "OrderPosID", "tdProductPlanning", sSQL, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lOrderPosID != 0)
                 {
                     DataMethods2.glDBDelete(oClientInfo, "tdProductPlanning", sSQL);
@@ -83,14 +83,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // If another line is found, the planning row is attached to that line and uses its
                 // delivery date, so there is one row per main position.
                 sSQL = "sp.OrderID=" + oSalesOrder.oMember.get_lProp("OrderID", 0) + " AND mp.MainPositionID=" + lMainPosID + " AND sp.PosType<3 AND sp.ProductID=" + oSalesPos.oMember.get_lProp("ProductID", 0);
-                lOrderPosID = DataMethods.glGetDBValue(oClientInfo, "sp.OrderPosID", "tdSalesOrderPos sp WITH (NOLOCK)  LEFT JOIN tdSalesOrderMainPos mp WITH (NOLOCK) ON sp.MainPosID=mp.MainPositionID", sSQL, 0, PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+                lOrderPosID = DataMethods.glGetDBValue(oClientInfo, "sp.OrderPosID", "tdSalesOrderPos sp WITH (NOLOCK)  LEFT JOIN tdSalesOrderMainPos mp WITH (NOLOCK) ON sp.MainPosID=mp.MainPositionID", sSQL, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lOrderPosID == 0 || lOrderPosID == oSalesPos.oMember.get_lProp("OrderPosID", 0))
                 {
                     lOrderPosID = oSalesPos.oMember.get_lProp("OrderPosID", 0);
                     dtDeliveryDate = oSalesPos.oMember.get_dtProp("DeliveryDate", new DateTime(0));
                 }
                 else
-                    dtDeliveryDate = DataMethods.gdtGetDBValue(oClientInfo, "DeliveryDate", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+                    dtDeliveryDate = DataMethods.gdtGetDBValue(oClientInfo, "DeliveryDate", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // The delivery date falls back from the line to the order, and then to the
                 // client's booking date, so the stored date is always a valid date.
                 if (!DataTypeFunctions.gbDate(dtDeliveryDate)) dtDeliveryDate = oSalesOrder.oMember.get_dtProp("DeliveryDate", new DateTime(0));
@@ -107,7 +107,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // position gives 3 * -1, and the total is 2.
                 sWhere = "sp.MainPosID=" + lMainPosID + " AND mp.MainPositionID=" + lMainPosID + " AND ot.PlanningOperation<>0" +
                     " AND sp.PosDeleted=0 AND sp.OrderPosID<>" + oSalesPos.oMember.get_lProp("OrderPosID", 0) + " AND ISNULL(sos.ProductPlanningLock,0)=0";
-                cQuantity = cQuantity + DataMethods.gcGetDBValue(oClientInfo, "SUM(MainPosQuantity * ot.PlanningOperation)", sTable, sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+                cQuantity = cQuantity + DataMethods.gcGetDBValue(oClientInfo, "SUM(MainPosQuantity * ot.PlanningOperation)", sTable, sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (oSalesPos.oMember.get_lProp("CombinationsMark", 0) == 1)
                 {
@@ -165,7 +165,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     else
                     {
                         sWhere = "MainPosID=" + lMainPosID + " AND PlanningType=0";
-                        if (DataMethods.gbDBExists(oClientInfo, "PlanningID", "tdProductPlanning", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceLocal))
+                        if (DataMethods.gbDBExists(oClientInfo, "PlanningID", "tdProductPlanning", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceData))
                         {
                             // The existing row is updated in place. If the net demand has fallen
                             // to zero or below, or the line is completed, the row is deleted.
@@ -185,12 +185,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                     // passes to another line on the same main position whose order
                                     // type has PlanningOperation=1, chosen first by StateInput.
                                     // Otherwise the row would point at a deleted line.
-                                    if (oSalesPos.oMember.get_lProp("OrderPosID", 0) == DataMethods.glGetDBValue(oClientInfo, "OrderPosID", "tdProductPlanning WITH (NOLOCK)", sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceLocal))
+                                    if (oSalesPos.oMember.get_lProp("OrderPosID", 0) == DataMethods.glGetDBValue(oClientInfo, "OrderPosID", "tdProductPlanning WITH (NOLOCK)", sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData))
                                     {
                                         int lOrderPosIDRef = DataMethods.glGetDBValue(oClientInfo, "pop.OrderPosID", "tdSalesOrderPos pop WITH (NOLOCK) " +
                                             " INNER JOIN tdSalesOrders po WITH (NOLOCK) ON pop.OrderID=po.OrderID " +
                                             " INNER JOIN tdSalesOrderTypes pot WITH (NOLOCK) ON po.OrderType=pot.OrderType",
-                                            "pop.MainPosID=" + lMainPosID + " AND pop.OrderPosID<>" + oSalesPos.oMember.get_lProp("OrderPosID", 0) + " AND pot.PlanningOperation=1 ORDER BY pot.StateInput", 0, PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+                                            "pop.MainPosID=" + lMainPosID + " AND pop.OrderPosID<>" + oSalesPos.oMember.get_lProp("OrderPosID", 0) + " AND pot.PlanningOperation=1 ORDER BY pot.StateInput", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                                         if (lOrderPosIDRef > 0) sSQL = sSQL + ", OrderPosID=" + lOrderPosIDRef;
                                     }
 
@@ -336,8 +336,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             // The division is taken from the owning line and falls back to the client's division
             // when that line has none.
-            lDivisionNr = DataMethods.glGetDBValue(oClientInfo, "DivisionNr", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID, oClientInfo.oClientProperties.lDivisionNr, PublicEnums.wfEnumDataSources.wfDataSourceLocal);
-            oRS = DataMethods.grsGetDBRecordset(oClientInfo, "OrderPosCombID,ProductID,BaseQuantity,CombinationsMark,ConsumptionUnit,ConsumptionConversion,ConsumptionDecimals,HasMainVariants,BaseQuantityS,ReservationPosID,PPSCreated", "tdSalesOrderPosCombinations", "OrderPosID=" + lOrderPosID + " AND ParentID=" + lParentID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+            lDivisionNr = DataMethods.glGetDBValue(oClientInfo, "DivisionNr", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID, oClientInfo.oClientProperties.lDivisionNr, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            oRS = DataMethods.grsGetDBRecordset(oClientInfo, "OrderPosCombID,ProductID,BaseQuantity,CombinationsMark,ConsumptionUnit,ConsumptionConversion,ConsumptionDecimals,HasMainVariants,BaseQuantityS,ReservationPosID,PPSCreated", "tdSalesOrderPosCombinations", "OrderPosID=" + lOrderPosID + " AND ParentID=" + lParentID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!oRS.EOF)
             {
@@ -441,7 +441,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     if (lSourceOrderID != 0) lSourceOrderID = DataMethods.glGetDBValue(oClientInfo, "so.OrderID",
                         "tdSalesOrders so " +
                         " INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType",
-                        "so.ProjectID=" + oSalesOrder.oMember.get_lProp("ProjectID", 0) + " AND sot.IsOffer=-1 AND sot.StateOutput=0 AND sot.PlanningOperation=0 AND so.OrderID=" + lSourceOrderID, 0, PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+                        "so.ProjectID=" + oSalesOrder.oMember.get_lProp("ProjectID", 0) + " AND sot.IsOffer=-1 AND sot.StateOutput=0 AND sot.PlanningOperation=0 AND so.OrderID=" + lSourceOrderID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
 
                 if (lSourceOrderID != 0)
@@ -451,7 +451,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     FastRecordset oRS = DataMethods.gfrsGetFastRecordset(oClientInfo, "so.OrderID",
                         "tdSalesOrders so " +
                         " INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType",
-                        "so.ProjectID=" + oSalesOrder.oMember.get_lProp("ProjectID", 0) + " AND sot.IsOffer=-1 AND sot.StateOutput=0 AND sot.PlanningOperation=0 AND so.OrderID<>" + lSourceOrderID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+                        "so.ProjectID=" + oSalesOrder.oMember.get_lProp("ProjectID", 0) + " AND sot.IsOffer=-1 AND sot.StateOutput=0 AND sot.PlanningOperation=0 AND so.OrderID<>" + lSourceOrderID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!oRS.EOF)
                     {
                         DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderCompleted=-1", "OrderID=" + oRS[0].lValue);
@@ -486,17 +486,17 @@ namespace dorrador.BusinessTasks.Sales.Orders
             int lCount = GeneralProperties.glGetGeneralProperty(oClientInfo, "Orders_OrderHistoryCount", null, 0) - 1;
             if (lCount < 0) lCount = 9;
             sWhere = "HistoryType=0 AND OrderID=" + lOrderID + " AND UserName=" + sUserName.gs2Sql();
-            if (DataMethods.gbDBExists(oClientInfo, "HistoryID", "tdOrderHistory", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceLocal))
+            if (DataMethods.gbDBExists(oClientInfo, "HistoryID", "tdOrderHistory", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 DataMethods2.glDBUpdate(oClientInfo, "tdOrderHistory", "HistoryDate=" + DataTools.gsDateTime2Sql(DateTime.Now), sWhere);
             else
             {
                 sWhere = "HistoryType=0 AND UserName=" + sUserName.gs2Sql();
                 // Only one row is removed per call, so a list already over the limit stays at its
                 // size and does not shrink.
-                if (DataMethods.glGetDBCount(oClientInfo, "tdOrderHistory WITH (NOLOCK) ", sWhere, "*", PublicEnums.wfEnumDataSources.wfDataSourceLocal) > lCount)
+                if (DataMethods.glGetDBCount(oClientInfo, "tdOrderHistory WITH (NOLOCK) ", sWhere, "*", PublicEnums.wfEnumDataSources.wfDataSourceData) > lCount)
                 {
                     sWhere = sWhere + " ORDER BY HistoryDate";
-                    lID = DataMethods.glGetDBValue(oClientInfo, "HistoryID", "tdOrderHistory WITH (NOLOCK) ", sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+                    lID = DataMethods.glGetDBValue(oClientInfo, "HistoryID", "tdOrderHistory WITH (NOLOCK) ", sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     DataMethods2.glDBDelete(oClientInfo, "tdOrderHistory", "HistoryID=" + lID);
                 }
                 sWhere = "INSERT INTO tdOrderHistory(HistoryID,HistoryType,UserName,OrderID,HistoryDate) " + " VALUES (" + RecordID.glGetNextRecordID(oClientInfo, "tdOrderHistory") + ",0," + sUserName.gs2Sql() + "," + lOrderID + "," + DataTools.gsDateTime2Sql(DateTime.Now) + ")";
@@ -533,7 +533,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             // The query 1=2 returns no rows, only the table's columns. These limit which member
             // properties go into the insert, and PaymentID and OrderID are excluded because they
             // are already set.
-            oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderPayments", "1=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceLocal);
+            oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderPayments", "1=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oSalesPayment.oMember, oRS, "PaymentID,OrderID", ref sFields, ref sValues);
             oRS.Close();
             sSQL = "INSERT INTO tdSalesOrderPayments(" + sFields + ") VALUES(" + sValues + ")";

@@ -82,7 +82,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				sPAPostalCode.bIsNotNullOrEmpty() ||
 				sPACity.bIsNotNullOrEmpty())
 			{
-				if (DataMethods.gbDBExists(oClientInfo, "OrderID", "tdSalesOrderAddresses", qGetCondition, PublicEnums.wfEnumDataSources.wfModifyData))
+				if (DataMethods.gbDBExists(oClientInfo, "OrderID", "tdSalesOrderAddresses", qGetCondition, PublicEnums.wfEnumDataSources.wfDataSourceData))
 				{
 					sSQLQuery =
 						"SAName1=" + DataTools.gsStr2Sql(sSAName1) +
@@ -366,7 +366,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			Recordset rsSalesPosComb = DataMethods.grsGetDBRecordset(
 				oClientInfo,
 				"*",
-				"tdSalesOrderPosCombinations", "1=2", "", "", PublicEnums.wfEnumDataSources.wfModifyData);
+				"tdSalesOrderPosCombinations", "1=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			foreach(SalesOrderPosComb oSalesOrderPosComb in colComb)
 			{
@@ -546,7 +546,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 						"*",
 						"tdSalesOrderPosCommissions",
 						"OrderPosID=" + lOrderPosID.ToString() + " AND CommissionID=" + oSalesPosComm.oMember.get_lProp("CommissionID").ToString(), "", "",
-						PublicEnums.wfEnumDataSources.wfModifyData);
+						PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				// The recordset is reused for its columns to build the insert and is closed on
 				// both branches.
@@ -576,7 +576,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 						",";
 
 					// PaymentSum is read by CommissionID alone; a missing row yields 0.
-					cPaymentSum = DataMethods.gcGetDBValue(oClientInfo, "PaymentSum", "tdSalesOrderPosCommissions", "CommissionID=" + oSalesPosComm.oMember.get_lProp("CommissionID").ToString(), 0m, PublicEnums.wfEnumDataSources.wfModifyData);
+					cPaymentSum = DataMethods.gcGetDBValue(oClientInfo, "PaymentSum", "tdSalesOrderPosCommissions", "CommissionID=" + oSalesPosComm.oMember.get_lProp("CommissionID").ToString(), 0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					// PaymentCompleted is set to -1 only when the commission equals the absolute
 					// paid sum, e.g. commission 50 with PaymentSum -50; any change in the
@@ -655,7 +655,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			if (lSessionID == 0)
 				return;
 
-			if (DataMethods.gbDBExists(oClientInfo, "PosID", "tdStockSessionPos", "SessionID=" + lSessionID.ToString(), PublicEnums.wfEnumDataSources.wfModifyData))
+			if (DataMethods.gbDBExists(oClientInfo, "PosID", "tdStockSessionPos", "SessionID=" + lSessionID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
 				return;
 
 			DataMethods2.glDBDelete(oClientInfo, "tdStockSessions", "SessionID=" + lSessionID.ToString());

@@ -297,7 +297,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     // list, so the insert expression contains only columns that exist in
                     // tdSalesOrders.
                     rs = DataMethods.grsGetDBRecordset(oClientInfo, "*",
-                        "tdSalesOrders", "1=2", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfReadFromReplicationSource);
+                        "tdSalesOrders", "1=2", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     string sFields = "", sValues = "";
                     DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oSalesOrder.oMember, rs, "TmpXmlOrder", ref sFields, ref sValues);
                     rs.Close();
@@ -381,7 +381,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         }
                     }
                     rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrders", "OrderID=" + nOrderID, "", "",
-                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfReadFromReplicationSource);
+                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oSalesOrder.oMember, rs, "OrderID,DivisionNr,TmpXmlOrder", ref sSql);
                     rs.Close();
                     // A draft save of an order that was already final updates only the state

@@ -108,7 +108,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 oMember.set_Prop("AdditionalID",
                         DataMethods.glGetDBValue(oClientInfo, "TypeID", "tdSalesOrderPosAlternativeTypes",
                                                        "Inactive=0 AND DefaultType=-1", 0,
-                                                       dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClient));
+                                                       dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 
             return true;
         }
@@ -184,7 +184,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 //Attribute der Position laden
                 rst = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", 
                     "EntityID=3100 AND RecordID=" + oMember.get_lProp("OrderPosID", 0).ToString(), "", "",
-                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClient);
+                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // Only the current (first) row's columns are copied; further rows for the same
                 // record are ignored.
                 if (!rst.EOF)
@@ -300,7 +300,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             // collection keeps their position order.
             rstComb = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderPosCombinations",
                 "OrderPosID=" + oMember.get_lProp("OrderPosID", 0).ToString() + " AND ParentID=" + lParentCombID.ToString(), "", "PosIndex",
-                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClient);
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rstComb.EOF)
             {
@@ -418,7 +418,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             rstVars = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderPosVariants",
                 "OrderPosID=" + oMember.get_lProp("OrderPosID", 0).ToString(), "", "VariantID",
-                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClient);
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rstVars.EOF)
             {
@@ -436,7 +436,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     rstSer = DataMethods.grsGetDBRecordset(oClientInfo, "IdentGroup", "tdSalesOrderPosSerialNumbers",
                         "OrderPosID=" + oMember.get_lProp("OrderPosID", 0).ToString() + " AND VariantID=" + newVar.oMember.get_lProp("VariantID", 0).ToString(), "", "",
-                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClient);
+                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!rstSer.EOF)
                     {
                         // IdentGroup values are stored as integers, one entry per serial-number
@@ -462,7 +462,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             rstVars = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderPosCombVariants",
                 "OrderPosCombID=" + oComb.oMember.get_lProp("OrderPosCombID", 0).ToString(), "", "",
-                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClient);
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rstVars.EOF)
             {
@@ -480,7 +480,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     rstSer = DataMethods.grsGetDBRecordset(oClientInfo, "IdentGroup", "tdSalesOrderPosCombSerialNumbers",
                         "OrderPosCombID=" + oComb.oMember.get_lProp("OrderPosCombID", 0).ToString() + " AND VariantID=" + newVar.oMember.get_lProp("VariantID", 0).ToString(), "", "",
-                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClient);
+                        dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!rstSer.EOF)
                     {
                         newVar.SerialNumbers.Add(DataTypeFunctions.glCInt(rstSer.get_Fields("IdentGroup").Value));
@@ -572,7 +572,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             rstComm = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderPosCommissions",
                 "OrderPosID=" + oMember.get_lProp("OrderPosID", 0).ToString(), "", "",
-                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfClient);
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rstComm.EOF)
             {

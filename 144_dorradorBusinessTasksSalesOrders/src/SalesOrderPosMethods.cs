@@ -133,7 +133,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     lProductID = oPos.oMember.get_lProp("ProductID", 0);
 
                 rsData = DataMethods.grsGetDBRecordset(oClientInfo, " p.ProductID, p.ProductGroup, p.ProductNumber, p.Name1, p.Name2, p.BaseUnit, p.Matchcode, p.Taxation, p.IsManual, p.ProductType, p.ValuationPrice, p.PriceUnit, p.PriceBaseUnit, p.PriceBaseUnitConversion, p.BaseDecimals, p.SalesUnit, p.CostCenter, p.CostObjective, p.RevenueCode, p.SalesAccountID, p.GetsCommission, p.ConsumptionUnit,  p.GetsDiscount, p.DivisionDependency, p.NotCashDiscountable, p.QuantityFormula, p.UseForTimeInput,  p.ProductWeight, p.ProductNetWeight, p.WeightUnit, p.HideCombinationPart, p.NoTurnover, p.ManufacturerNumber, p.SalesBundleQuantity,  pc.CustomerUnit, p.IsInternalPos, p.SalesMinQuantity, pc.CustSalesMinQuantity, p.MarketingScore", 
-                    "tdProducts p LEFT JOIN tdProductCustomers pc ON p.ProductID=pc.ProductID AND pc.CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID", 0).ToString(), "p.ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+                    "tdProducts p LEFT JOIN tdProductCustomers pc ON p.ProductID=pc.ProductID AND pc.CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID", 0).ToString(), "p.ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (rsData.EOF)
                 {
@@ -196,7 +196,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 // Prüfen, ob Verkaufsmengeneinheit existiert oder im Artikelstamm eine nicht vorhandene
                                 // Verkaufsmengeneinheit hinterlegt wurde.
                                 rsUnit = DataMethods.grsGetDBRecordset(oClientInfo, "UnitConversion,UnitDecimals", "tdProductUnits", "ProductID=" + lProductID.ToString() + " AND Unit=" + DataTools.gsStr2Sql(sTmp),
-                                    "", "", PublicEnums.wfEnumDataSources.wfServer);                  
+                                    "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);                  
                                 
                                 if (rsUnit.EOF)
                                 {
@@ -230,7 +230,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 // Prüfen, ob Kundenmengeneinheit existiert oder im Artikelstamm eine nicht vorhandene
                                 // Kundenmengeneinheit hinterlegt wurde.
                                 rsUnit = DataMethods.grsGetDBRecordset(oClientInfo, "UnitConversion,UnitDecimals", "tdProductUnits", "ProductID=" + lProductID.ToString() + " AND Unit=" + DataTools.gsStr2Sql(sTmp),
-                                    "", "", PublicEnums.wfEnumDataSources.wfServer);
+                                    "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                                 
                                 if (rsUnit.EOF)
                                 {
@@ -252,7 +252,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             if (sTmp.bIsNotNullOrEmpty() && sTmp != oPos.oMember.get_sProp("BaseUnit", ""))
                             {
                                 rsUnit = DataMethods.grsGetDBRecordset(oClientInfo, "UnitConversion,UnitDecimals", "tdProductUnits", "ProductID=" + lProductID.ToString() + " AND Unit=" + DataTools.gsStr2Sql(sTmp),
-                                    "", "", PublicEnums.wfEnumDataSources.wfServer);                                
+                                    "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);                                
                                 
                                 if (!rsUnit.EOF)
                                 {
@@ -372,7 +372,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 // Beim Produkt ist eine Artikelkombination hinterlegt
                 // Im Verkauf werden die Stammdaten-Auftragskombinationen kopiert und in den Auftrag eingefügt! CombinationsMark=1
-                lTmp = DataMethods.glGetDBValue(oClientInfo, "IsCombination", "tdProductTypes", "ProductTypeID=" + oPos.oMember.get_lProp("ProductType", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                lTmp = DataMethods.glGetDBValue(oClientInfo, "IsCombination", "tdProductTypes", "ProductTypeID=" + oPos.oMember.get_lProp("ProductType", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // Bundle parts are copied from the master data, scaled by the line's base
                 // quantity. This must happen after base quantity is set.
                 if (lTmp != 0)
@@ -384,7 +384,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
 
                 // Beim Produkt ist eine Artikelmischung/Probenmischung, eingestellt
-                lTmp = DataMethods.glGetDBValue(oClientInfo, "IsResourceList", "tdProductTypes", "ProductTypeID=" + oPos.oMember.get_lProp("ProductType", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                lTmp = DataMethods.glGetDBValue(oClientInfo, "IsResourceList", "tdProductTypes", "ProductTypeID=" + oPos.oMember.get_lProp("ProductType", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lTmp != 0)
                 {
                     oPos.oMember.set_Prop("IsResourceList", -1);
@@ -449,7 +449,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     if (Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "Sales_NoSalesProductMainWarehouse", false, 0, 0))
                         oPos.oMember.set_Prop("WarehouseID", 0);
                     else
-                        oPos.oMember.set_Prop("WarehouseID", DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", SQLTmp, 0, PublicEnums.wfEnumDataSources.wfServer));
+                        oPos.oMember.set_Prop("WarehouseID", DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", SQLTmp, 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
                 }
 
                 if (Main.GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "Sales_SetMainProductPicToPos", 0))
@@ -463,7 +463,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
 
                 Recordset rsDocRef = DataMethods.grsGetDBRecordset(oClientInfo, "d.DocumentID,d.DocumentDesc, dg.DocumentGroupName", "tdDocumentReferences dr INNER JOIN tsDocumentReferenceTypes drt ON dr.TypeID=drt.TypeID AND drt.EntityName='Products' INNER JOIN tdDocuments d ON dr.DocumentID=d.DocumentID LEFT JOIN tdDocumentGroups dg ON d.DocumentGroup=dg.DocumentGroupName ", "dr.ReferenceID=" + lProductID.ToString() + " AND (dr.AddToSalesOrder=-1 OR dg.AddSalesOrderReference=-1)",
-                    "", "", PublicEnums.wfEnumDataSources.wfServer);
+                    "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 int lDocRefTypeID = DataMethods.glGetDBValue(oClientInfo, "TypeID", "tsDocumentReferenceTypes", "EntityName='SalesOrders'", -1);
 
                 while (!rsDocRef.EOF)
@@ -503,7 +503,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // failure even though the line is already filled.
                 if(!Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrderPos", "SetProduct", DataTypeFunctions.gsCStr(lProductID), colEventArgs, ref sTmp))
                 {
-                    oClientInfo.oErrors.bAdd(0, sTmp, "", PublicEnums.wfEnumErrorTypes.wfError, 0);
+                    oClientInfo.oErrors.bAdd(0, sTmp, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -530,7 +530,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             oPos.oMember.set_Prop("PosType", PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeSum);
 
-            Recordset rsData = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDiscounts", "DiscountID=" + lDiscountID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+            Recordset rsData = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDiscounts", "DiscountID=" + lDiscountID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rsData.EOF)
                 return false;
@@ -605,12 +605,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // variant on the line counts.
                 if (oPos.Variants.Count() > 0)
                 {
-                    if (DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfServer) != 0)
+                    if (DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0)
                         lVariantID = ((SalesOrderPosVar)oPos.Variants[0]).oMember.get_lProp("VariantID", 0);
                 }
 
-                oPos.oMember.set_Prop("PriceUnit", DataMethods.gcGetDBValue(oClientInfo, "PriceUnit", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfServer));
-                oPos.oMember.set_Prop("GetsDiscount", DataMethods.gcGetDBValue(oClientInfo, "GetsDiscount", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfServer));
+                oPos.oMember.set_Prop("PriceUnit", DataMethods.gcGetDBValue(oClientInfo, "PriceUnit", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
+                oPos.oMember.set_Prop("GetsDiscount", DataMethods.gcGetDBValue(oClientInfo, "GetsDiscount", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
 
                 lTmp = oSalesOrder.oMember.get_lProp("PriceList", 0);
                 if (lTmp != 0)
@@ -618,7 +618,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     cPrice = Prices.SalesPrices.gcGetPriceListProductPrice(oClientInfo, oPos.oMember.get_lProp("ProductID", 0), oPos.oMember.get_cProp("Quantity", 0), oSalesOrder.oMember.get_sProp("CurrUnit", ""), oSalesOrder.oMember.get_bProp("PriceType", false),
                         oSalesOrder.oMember.get_dtProp("BookingDate", DateTime.MinValue), oPos.oMember.get_lProp("TaxKey", 0), ref lDecimals, oPos.oMember.get_sProp("Unit", ""), lTmp, oSalesOrder.oMember.get_dProp("CurrRate", 0), lVariantID);
                     if (lDecimals == 0)
-                        lDecimals = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdPriceLists", "PriceListID=" + lTmp.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                        lDecimals = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdPriceLists", "PriceListID=" + lTmp.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 else
                     cPrice = Prices.SalesPrices.gcGetProductPrice(oClientInfo, lCustomerID, oPos.oMember.get_lProp("ProductID", 0), oPos.oMember.get_cProp("Quantity", 0), oSalesOrder.oMember.get_sProp("CurrUnit", ""), oSalesOrder.oMember.get_bProp("PriceType", false),
@@ -637,7 +637,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 cPrice = oEvars.get_cProp("Price", 0);
                 lDecimals = oEvars.get_lProp("Decimals", 0);
 
-                lTmp = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                lTmp = DataMethods.glGetDBValue(oClientInfo, "PriceDecimals", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // A product value of -1 means the price decimals from the price source are kept.
                 if (lTmp == -1)
                     oPos.oMember.set_Prop("PriceDecimals", lDecimals);
@@ -696,7 +696,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 colEventArgs.Add(oPos, "SalesOrderPos");
                 if (!Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrderPos", "GetPrice", "", colEventArgs, ref sErrorMessage))
                 {
-                    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfError, 0);
+                    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -731,7 +731,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 if (lProductID == 0)
                     return false;
 
-                bool bVariants = DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer) != 0;
+                bool bVariants = DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
 
                 if (bVariants)
                 {
@@ -748,7 +748,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 bool bProductDivDependency;
                 string sSQL = "ProductID=" + lProductID.ToString();
 
-                bProductDivDependency = DataMethods.glGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer) != 0;
+                bProductDivDependency = DataMethods.glGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
                 if (bProductDivDependency)
                     sSQL += " AND DivisionNr=" + oSalesOrder.oMember.get_lProp("DivisionNr", 0).ToString();
                 else
@@ -758,7 +758,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 string sValuationPriceField = msGetValuationPriceField(oClientInfo, oSalesOrder);
 
-                cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=" + lVariantID.ToString()), 0, PublicEnums.wfEnumDataSources.wfServer);
+                cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=" + lVariantID.ToString()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // A variant without its own cost price falls back to the variant-free row only for
                 // calculated price fields. For the valuation field this holds only when the
@@ -771,14 +771,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         bCalcValuation = true;
                     else if (StringFunctions.LCase(StringFunctions.Left(sValuationPriceField, 9)) == "valuation")
                     {
-                        int iRevenueBase = DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                        int iRevenueBase = DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         if (iRevenueBase == 5 || iRevenueBase == 8) // Kalkuliertes Einkaufspreis / Kalkuliertes Einkaufspreis 2 als RevenueBase muss auch für Varianten geprüft werden.
                             bCalcValuation = true;
                     }
 
                     if (bCalcValuation)
-                        cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=0"), 0, PublicEnums.wfEnumDataSources.wfServer);
+                        cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=0"), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
 
                 // Only the plain ValuationPrice field has a replacement for zero. Type 9 reads the
@@ -786,7 +786,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // variant fallback.
                 if (cPrice == 0 && sValuationPriceField == "ValuationPrice")
                 {
-                    int iReplaceNullValuationType = DataMethods.glGetDBValue(oClientInfo, "ReplaceNullValuation", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                    int iReplaceNullValuationType = DataMethods.glGetDBValue(oClientInfo, "ReplaceNullValuation", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (iReplaceNullValuationType == 9)
                         cPrice = Stock.StockValuation.Valuation.gcGetSupplierPrice(oClientInfo, lProductID, lVariantID);
@@ -794,7 +794,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     {
                         sValuationPriceField = msGetValuationPriceField(oClientInfo, iReplaceNullValuationType);
 
-                        cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=" + lVariantID.ToString()), 0, PublicEnums.wfEnumDataSources.wfServer);
+                        cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=" + lVariantID.ToString()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         if (cPrice == 0 && lVariantID != 0)
                         {
@@ -804,14 +804,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 bCalcValuation = true;
                             else if (StringFunctions.LCase(StringFunctions.Left(sValuationPriceField, 9)) == "valuation")
                             {
-                                int iRevenueBase = DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                                int iRevenueBase = DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                                 if (iRevenueBase == 5 || iRevenueBase == 8) // Kalkuliertes Einkaufspreis / Kalkuliertes Einkaufspreis 2 als RevenueBase muss auch für Varianten geprüft werden.
                                     bCalcValuation = true;
                             }
 
                             if (bCalcValuation)
-                                cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=0"), 0, PublicEnums.wfEnumDataSources.wfServer);
+                                cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=0"), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         }
                     }
                 }
@@ -857,7 +857,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 if (lProductID == 0)
                     return false;
 
-                bool bVariants = DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer) != 0;
+                bool bVariants = DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
 
                 if (bVariants)
                 {
@@ -868,7 +868,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 bool bProductDivDependency;
                 string sSQL = "ProductID=" + lProductID.ToString();
 
-                bProductDivDependency = DataMethods.glGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer) != 0;
+                bProductDivDependency = DataMethods.glGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
                 if (bProductDivDependency)
                     sSQL += " AND DivisionNr=" + oSalesOrder.oMember.get_lProp("DivisionNr", 0).ToString();
                 else
@@ -878,7 +878,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 string sValuationPriceField = msGetValuationPriceField(oClientInfo, oSalesOrder);
 
-                cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=" + lVariantID.ToString()), 0, PublicEnums.wfEnumDataSources.wfServer);
+                cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=" + lVariantID.ToString()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (cPrice == 0 && lVariantID != 0)
                 {
@@ -888,19 +888,19 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         bCalcValuation = true;
                     else if (StringFunctions.LCase(StringFunctions.Left(sValuationPriceField, 9)) == "valuation")
                     {
-                        int iRevenueBase = DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                        int iRevenueBase = DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         if (iRevenueBase == 5 || iRevenueBase == 8) // Kalkuliertes Einkaufspreis / Kalkuliertes Einkaufspreis 2 als RevenueBase muss auch für Varianten geprüft werden.
                             bCalcValuation = true;
                     }
 
                     if (bCalcValuation)
-                        cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=0"), 0, PublicEnums.wfEnumDataSources.wfServer);
+                        cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=0"), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
 
                 if (cPrice == 0 && sValuationPriceField == "ValuationPrice")
                 {
-                    int iReplaceNullValuationType = DataMethods.glGetDBValue(oClientInfo, "ReplaceNullValuation", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                    int iReplaceNullValuationType = DataMethods.glGetDBValue(oClientInfo, "ReplaceNullValuation", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (iReplaceNullValuationType == 9)
                         cPrice = Stock.StockValuation.Valuation.gcGetSupplierPrice(oClientInfo, lProductID, lVariantID);
@@ -908,7 +908,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     {
                         sValuationPriceField = msGetValuationPriceField(oClientInfo, iReplaceNullValuationType);
 
-                        cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=" + lVariantID.ToString()), 0, PublicEnums.wfEnumDataSources.wfServer);
+                        cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=" + lVariantID.ToString()), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         if (cPrice == 0 && lVariantID != 0)
                         {
@@ -918,14 +918,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 bCalcValuation = true;
                             else if (StringFunctions.LCase(StringFunctions.Left(sValuationPriceField, 9)) == "valuation")
                             {
-                                int iRevenueBase = DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                                int iRevenueBase = DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                                 if (iRevenueBase == 5 || iRevenueBase == 8) // Kalkuliertes Einkaufspreis / Kalkuliertes Einkaufspreis 2 als RevenueBase muss auch für Varianten geprüft werden.
                                     bCalcValuation = true;
                             }
 
                             if (bCalcValuation)
-                                cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=0"), 0, PublicEnums.wfEnumDataSources.wfServer);
+                                cPrice = DataMethods.gcGetDBValue(oClientInfo, sValuationPriceField, "tdProductStockInfo", sSQL.gsClauseAnd("VariantID=0"), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         }
                     }
                 }
@@ -1010,7 +1010,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 lCustomerID = oOrder.oMember.get_lProp("CustomerID", 0);
 
                 rsCustomerData = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2,ReferenceNumber,DescriptionText", "tdProductCustomers", "ProductID=" + lProductID.ToString() + " AND CustomerID=" + lCustomerID.ToString(),
-                    "", "", PublicEnums.wfEnumDataSources.wfServer);
+                    "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!rsCustomerData.EOF)
                     sOrderPosText = rsCustomerData.get_Item("DescriptionText").sValue;
 
@@ -1030,7 +1030,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 if (sProductLang == sInternalLanguage)
                 {
-                    rsData = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+                    rsData = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!DataTypeFunctions.IsDBNull(rsData.get_Fields("Name1").Value))
                     {
                         oPos.oMember.set_Prop("Name1", rsData.get_Fields("Name1").sValue);
@@ -1043,7 +1043,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
 
                 rsData = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2,DescriptionText,DimensionText", "tdProductDesc", "ProductID=" + lProductID.ToString() + " AND Language=" + sProductLang.gs2Sql(),
-                    "", "", PublicEnums.wfEnumDataSources.wfServer);
+                    "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (!rsData.EOF)
                 {
@@ -1120,7 +1120,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 if (lProjectID != 0)
                 {
                     rsData = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2,ReferenceNumber", "tdProductProjects", "ProductID=" + lProductID.ToString() + " AND ProjectID=" + lProjectID.ToString(),
-                        "", "", PublicEnums.wfEnumDataSources.wfServer);
+                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (!rsData.EOF)
                     {
@@ -1179,12 +1179,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (sUnit == oSalesPos.oMember.get_sProp("BaseUnit", ""))
             {
                 cUnitConversion = 1;
-                lQuantityDecimals = DataMethods.glGetDBValue(oClientInfo, "BaseDecimals", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                lQuantityDecimals = DataMethods.glGetDBValue(oClientInfo, "BaseDecimals", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             else
             {
                 sSQL = "ProductID=" + lProductID.ToString() + " AND Unit=" + DataTools.gsStr2Sql(sUnit);
-                cUnitConversion = DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", sSQL, -1, PublicEnums.wfEnumDataSources.wfServer);
+                cUnitConversion = DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", sSQL, -1, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (cUnitConversion >= 0)
                 {
@@ -1192,7 +1192,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     if (cUnitConversion == 0)
                         cUnitConversion = 1;
 
-                    lQuantityDecimals = DataMethods.glGetDBValue(oClientInfo, "UnitDecimals", "tdProductUnits", sSQL, 0, PublicEnums.wfEnumDataSources.wfServer);
+                    lQuantityDecimals = DataMethods.glGetDBValue(oClientInfo, "UnitDecimals", "tdProductUnits", sSQL, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
             }
 
@@ -1371,7 +1371,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         {
             decimal cWeight;
 
-            Recordset rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "WeightUnit,ProductWeight,ProductNetWeight", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+            Recordset rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "WeightUnit,ProductWeight,ProductNetWeight", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!rsHlp.EOF)
             {
                 cWeight = rsHlp.get_Item(1).cValue;
@@ -1403,9 +1403,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 decimal cWeight;
                 foreach (SalesOrderPosVar oSalesPosVar in oPos.Variants)
                 {
-                    cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfServer);
+                    cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (cWeight == 0)
-                        cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantNetWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfServer);
+                        cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantNetWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     oSalesPosVar.oMember.set_Prop("VariantWeight", cWeight);
                 }
@@ -1434,7 +1434,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             // Beim Produkt ist eine Artikelkombination hinterlegt
             // Im Verkauf werden die Stammdaten-Auftragskombinationen kopiert und in den Auftrag eingefügt! CombinationsMark=1
-            lCombinations = DataMethods.glGetDBValue(oClientInfo, "IsCombination", "tdProductTypes", "ProductTypeID=" + oPos.oMember.get_lProp("ProductType", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+            lCombinations = DataMethods.glGetDBValue(oClientInfo, "IsCombination", "tdProductTypes", "ProductTypeID=" + oPos.oMember.get_lProp("ProductType", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lCombinations == 0)
             {
                 oPos.gClearCombinations();
@@ -1484,7 +1484,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrderPos", "SetCombinations", "", oEvars))
                 cQuantityFactor = oEvars.get_cProp("QuantityFactor", 0);
 
-            rsSub = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductCombinations", "MainProductID=" + lProductID.ToString(), "", "PosIndex", PublicEnums.wfEnumDataSources.wfServer);
+            rsSub = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductCombinations", "MainProductID=" + lProductID.ToString(), "", "PosIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rsSub.EOF)
             {
@@ -1492,7 +1492,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // steht, muss diese Logik wiederholt werden
                 rsCombination = DataMethods.grsGetDBRecordset(oClientInfo,
                     "ProductID,ProductType,ProductGroup,Name1,Name2,ValuationPrice,BaseUnit,ProductNumber,ConsumptionUnit, Matchcode,CostCenter, CostObjective, SalesAccountID, RevenueCode, ProductWeight, ProductNetWeight, WeightUnit", "tdProducts", "ProductID=" + rsSub.get_Fields("SubProductID").lValue.ToString(), "",
-                    "", PublicEnums.wfEnumDataSources.wfServer);
+                    "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (!rsCombination.EOF)
                 {
@@ -1517,7 +1517,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         cUnitconversion = 1;
                     else
                     {
-                        cUnitconversion = DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", "ProductID=" + rsCombination.get_Fields("ProductID").lValue.ToString() + " AND Unit=" + DataTools.gsStr2Sql(rsSub.get_Fields("Unit").sValue), 0, PublicEnums.wfEnumDataSources.wfServer);
+                        cUnitconversion = DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", "ProductID=" + rsCombination.get_Fields("ProductID").lValue.ToString() + " AND Unit=" + DataTools.gsStr2Sql(rsSub.get_Fields("Unit").sValue), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (cUnitconversion == 0)
                             cUnitconversion = 1;
                     }
@@ -1548,7 +1548,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (rsCombination.get_Fields("ConsumptionUnit").sValue != oPos.oMember.get_sProp("BaseUnit", ""))
                         {
                             rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "UnitConversion,UnitDecimals", "tdProductUnits", "ProductID=" + rsCombination.get_Fields("ProductID").lValue.ToString() + " AND Unit=" + DataTools.gsStr2Sql(rsCombination.get_Fields("ConsumptionUnit").sValue),
-                                "", "", PublicEnums.wfEnumDataSources.wfServer);
+                                "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             if (!rsHlp.EOF)
                             {
                                 oSalesPosComb.oMember.set_Prop("ConsumptionUnit", rsCombination.get_Fields("ConsumptionUnit").sValue);
@@ -1584,7 +1584,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         sWhere = "ProductID=" + rsSub.get_Fields("SubProductID").lValue.ToString() + " AND VariantID=0 ";
 
                         // Prüfung ob der Artikel divisionsabhängig ist.
-                        bProductDivDependency = DataMethods.glGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + rsSub.get_Fields("SubProductID").lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer) != 0;
+                        bProductDivDependency = DataMethods.glGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + rsSub.get_Fields("SubProductID").lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
                         if (bProductDivDependency)
                             sWhere += " AND DivisionNr=" + oSalesOrder.oMember.get_lProp("DivisionNr", 0).ToString();
                         else
@@ -1593,10 +1593,10 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (Main.GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "Sales_NoSalesProductMainWarehouse", 0))
                             oSalesPosComb.oMember.set_Prop("WarehouseID", 0);
                         else
-                            oSalesPosComb.oMember.set_Prop("WarehouseID", DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", sWhere, 0, PublicEnums.wfEnumDataSources.wfServer));
+                            oSalesPosComb.oMember.set_Prop("WarehouseID", DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
                     }
 
-                    bCombination = DataMethods.glGetDBValue(oClientInfo, "IsCombination", "tdProductTypes", "ProductTypeID=" + rsCombination.get_Fields("ProductType").lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer) != 0;
+                    bCombination = DataMethods.glGetDBValue(oClientInfo, "IsCombination", "tdProductTypes", "ProductTypeID=" + rsCombination.get_Fields("ProductType").lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
                     // Artikelkombination
                     if (bCombination)
                     {
@@ -1641,17 +1641,17 @@ namespace dorrador.BusinessTasks.Sales.Orders
             bool bHasSerialNumbers = false;
 
             if (bCombination)
-                rsSub = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductCombinations", "MainProductID=" + lProductID.ToString(), "", "PosIndex", PublicEnums.wfEnumDataSources.wfServer);
+                rsSub = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductCombinations", "MainProductID=" + lProductID.ToString(), "", "PosIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
             else
                 rsSub = DataMethods.grsGetDBRecordset(oClientInfo, "ProductID as MainProductID, CAST(" + lPosIndex.ToString() + " AS Int) as PosIndex,ProductID as SubProductID, CAST(" + cQuantityFactor.ToString() + " AS Money) AS Quantity," +
-                    "BaseUnit as Unit, CAST(" + cQuantityFactor.ToString() + " as Money) AS BaseQuantity, 0 AS VariantID", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+                    "BaseUnit as Unit, CAST(" + cQuantityFactor.ToString() + " as Money) AS BaseQuantity, 0 AS VariantID", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
             while (!rsSub.EOF)
             {
                 rsSub2 = DataMethods.grsGetDBRecordset(oClientInfo,
                     "ProductID,ProductType,ProductGroup,Matchcode,Name1,Name2,ValuationPrice,BaseUnit,ProductNumber,ConsumptionUnit,CostCenter, CostObjective, SalesAccountID, RevenueCode, ProductWeight, ProductNetWeight, WeightUnit, HideCombinationPart",
-                    "tdProducts", "ProductID=" + rsSub.get_Fields("SubProductID").lValue.ToString(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+                    "tdProducts", "ProductID=" + rsSub.get_Fields("SubProductID").lValue.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!rsSub2.EOF)
                 {
                     oSalesPosComb = new SalesOrderPosComb();
@@ -1681,7 +1681,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         cUnitconversion = 1;
                     else
                     {
-                        cUnitconversion = DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", "ProductID=" + rsSub2.get_Fields("ProductID").lValue.ToString() + " AND Unit=" + DataTools.gsStr2Sql(rsSub.get_Fields("Unit").sValue), 0, PublicEnums.wfEnumDataSources.wfServer);
+                        cUnitconversion = DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", "ProductID=" + rsSub2.get_Fields("ProductID").lValue.ToString() + " AND Unit=" + DataTools.gsStr2Sql(rsSub.get_Fields("Unit").sValue), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (cUnitconversion == 0)
                             cUnitconversion = 1;
                     }
@@ -1705,7 +1705,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (rsSub2.get_Fields("ConsumptionUnit").sValue != rsSub2.get_Fields("BaseUnit").sValue)
                         {
                             rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "UnitConversion,UnitDecimals", "tdProductUnits", "ProductID=" + rsSub2.get_Fields("ProductID").lValue.ToString() + " AND Unit=" + DataTools.gsStr2Sql(rsSub2.get_Fields("ConsumptionUnit").sValue),
-                                "", "", PublicEnums.wfEnumDataSources.wfServer);
+                                "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             if (!rsHlp.EOF)
                             {
                                 oSalesPosComb.oMember.set_Prop("ConsumptionUnit", rsSub2.get_Fields("ConsumptionUnit").sValue);
@@ -1732,10 +1732,10 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         sVariantWhere = "ProductID=" + rsSub.get_Fields("SubProductID").lValue.ToString() + " AND VariantID=" + rsSub.get_Item("VariantID").lValue.ToString();
 
                         // Prüfung ob der Artikel divisionsabhängig ist.
-                        bProductDivDependency = DataMethods.glGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + rsSub.get_Fields("SubProductID").lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer) != 0;
+                        bProductDivDependency = DataMethods.glGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + rsSub.get_Fields("SubProductID").lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
                         if (bProductDivDependency)
                         {
-                            int lDivision = DataMethods.glGetDBValue(oClientInfo, "DivisionNr", "tdSalesOrders", "OrderID=" + lOrderID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                            int lDivision = DataMethods.glGetDBValue(oClientInfo, "DivisionNr", "tdSalesOrders", "OrderID=" + lOrderID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                             sWhere += " AND DivisionNr=" + lDivision.ToString();
                             sVariantWhere += " AND DivisionNr=" + lDivision.ToString();
                         }
@@ -1748,12 +1748,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "Sales_NoSalesProductMainWarehouse", false, 0, 0))
                             oSalesPosComb.oMember.set_Prop("WarehouseID", 0);
                         else
-                            oSalesPosComb.oMember.set_Prop("WarehouseID", DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", sWhere, 0, PublicEnums.wfEnumDataSources.wfServer));
+                            oSalesPosComb.oMember.set_Prop("WarehouseID", DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
 
-                        oSalesPosComb.oMember.set_Prop("ValuationPrice", DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", sVariantWhere, 0, PublicEnums.wfEnumDataSources.wfServer));
+                        oSalesPosComb.oMember.set_Prop("ValuationPrice", DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", sVariantWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
                     }
 
-                    bCombination2 = DataMethods.glGetDBValue(oClientInfo, "IsCombination", "tdProductTypes", "ProductTypeID=" + rsSub2.get_Fields("ProductType").lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer) != 0;
+                    bCombination2 = DataMethods.glGetDBValue(oClientInfo, "IsCombination", "tdProductTypes", "ProductTypeID=" + rsSub2.get_Fields("ProductType").lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
                     // Artikelkombination
                     if (bCombination2)
                     {
@@ -1771,11 +1771,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     else
                         colSalesOrderPosComb.Add(oSalesPosComb, "", -1, -1);
 
-                    sOrderLang = DataMethods.gsGetDBValue(oClientInfo, "Language", "tdSalesOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.wfServer);
+                    sOrderLang = DataMethods.gsGetDBValue(oClientInfo, "Language", "tdSalesOrders", "OrderID=" + lOrderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     sInternalLang = Main.GeneralProperties.gsGetGeneralProperty(oClientInfo, "InternalLanguage", "D", 0, 0);
                     if (sOrderLang == sInternalLang)
                     {
-                        rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+                        rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (!DataTypeFunctions.IsDBNull(rsHlp.get_Fields("Name1").Value))
                             oSalesPosComb.oMember.set_Prop("Name1", rsHlp.get_Fields("Name1").sValue);
                         if (!DataTypeFunctions.IsDBNull(rsHlp.get_Fields("Name2").Value))
@@ -1784,7 +1784,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     }
                     else
                     {
-                        rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProductDesc", "ProductID=" + lProductID.ToString() + " AND Language=" + sOrderLang.gs2Sql(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+                        rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProductDesc", "ProductID=" + lProductID.ToString() + " AND Language=" + sOrderLang.gs2Sql(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (!rsHlp.EOF)
                         {
                             if (!DataTypeFunctions.IsDBNull(rsHlp.get_Fields("Name1").Value))
@@ -1915,7 +1915,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 else
                     cPrice = oComb.oMember.get_cProp("SalesPrice", 0);
 
-                cPriceUnit = DataMethods.gcGetDBValue(oClientInfo, "PriceUnit", "tdProducts", "ProductID=" + oComb.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                cPriceUnit = DataMethods.gcGetDBValue(oClientInfo, "PriceUnit", "tdProducts", "ProductID=" + oComb.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (cPriceUnit == 0)
                     cPriceUnit = 1;
 
@@ -1957,7 +1957,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 else
                     cPrice = oComb.oMember.get_cProp("SalesPrice", 0);
 
-                cPriceUnit = DataMethods.gcGetDBValue(oClientInfo, "PriceUnit", "tdProducts", "ProductID=" + oComb.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                cPriceUnit = DataMethods.gcGetDBValue(oClientInfo, "PriceUnit", "tdProducts", "ProductID=" + oComb.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (cPriceUnit == 0)
                     cPriceUnit = 1;
 
@@ -2182,16 +2182,16 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (oEvars.get_bProp("Exit", false))
                 return sErrorMessage.bIsNullOrEmpty();
 
-            lHlp = DataMethods.glGetDBValue(oClientInfo, "GetsCommission", "tdCustomers", "CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+            lHlp = DataMethods.glGetDBValue(oClientInfo, "GetsCommission", "tdCustomers", "CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lHlp == 0)
                 return true;
 
-            lHlp = DataMethods.glGetDBValue(oClientInfo, "GetsCommission", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+            lHlp = DataMethods.glGetDBValue(oClientInfo, "GetsCommission", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lHlp == 0)
                 return true;
 
             rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "RepresentativeID", "tdCustomerRepresentatives", "CustomerID=" + oSalesOrder.oMember.get_lProp("CustomerID", 0).ToString() + " AND (ProductGroup='*' OR ProductGroup=" + DataTools.gsStr2Sql(oPos.oMember.get_sProp("ProductGroup", "")) + ")",
-                "", "", PublicEnums.wfEnumDataSources.wfServer);
+                "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Representatives come from the customer for this product group or for '*'. If there
             // are none, the order's header representative is used.
             if (rsHlp.EOF)
@@ -2244,7 +2244,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 if (sProductLang == sInternalLang)
                 {
-                    rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+                    rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!DataTypeFunctions.IsDBNull(rsHlp.get_Fields("Name1").Value))
                         oSalesPosComb.oMember.set_Prop("Name1", rsHlp.get_Fields("Name1").sValue);
                     if (!DataTypeFunctions.IsDBNull(rsHlp.get_Fields("Name2").Value))
@@ -2253,7 +2253,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
                 else
                 {
-                    rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProductDesc", "ProductID=" + lProductID.ToString() + " AND Language=" + sLanguage.gs2Sql(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+                    rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProductDesc", "ProductID=" + lProductID.ToString() + " AND Language=" + sLanguage.gs2Sql(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!rsHlp.EOF)
                     {
                         if (!DataTypeFunctions.IsDBNull(rsHlp.get_Fields("Name1").Value))
@@ -2291,7 +2291,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             sFilter = "";
             // Only attributes targeting entity 3100 are copied, and they are collected into a
             // "$;$"-delimited list for matching whole names.
-            rsAttrNames = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributeTargets", "AttributeEntity=3100", "", "", PublicEnums.wfEnumDataSources.wfServer);
+            rsAttrNames = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributeTargets", "AttributeEntity=3100", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsAttrNames.EOF)
             {
                 sFilter += "$;$" + rsAttrNames.get_Item(0).sValue;
@@ -2304,7 +2304,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             sFilter += "$;$";
 
             sAttrName = "EntityID=" + lSrcEntityID.ToString() + " AND RecordID=" + lSrcRecordID.ToString();
-            rsAttrValues = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", sAttrName, "", "", PublicEnums.wfEnumDataSources.wfServer);
+            rsAttrValues = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", sAttrName, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rsAttrValues.EOF)
                 return true;
@@ -2434,7 +2434,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             foreach (SalesOrderPosComb oPosComb in oCol)
             {
-                rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "WeightUnit,ProductWeight,ProductNetWeight", "tdProducts", "ProductID=" + oPosComb.oMember.get_lProp("ProductID", 0).ToString(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+                rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "WeightUnit,ProductWeight,ProductNetWeight", "tdProducts", "ProductID=" + oPosComb.oMember.get_lProp("ProductID", 0).ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!rsHlp.EOF)
                 {
                     cWeight = rsHlp.get_Item(1).cValue;
@@ -2451,9 +2451,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     foreach (SalesOrderPosCombVar oSalesPosVar in oPosComb.Variants)
                     {
-                        cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfServer);
+                        cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (cWeight == 0)
-                            cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantNetWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfServer);
+                            cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantNetWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         oSalesPosVar.oMember.set_Prop("VariantWeight", cWeight);
                     }
@@ -2536,11 +2536,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (lCalc == 0)
                 return true;
 
-            lOutput = DataMethods.glGetDBValue(oClientInfo, "StateOutput", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+            lOutput = DataMethods.glGetDBValue(oClientInfo, "StateOutput", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lOutput != 1)
                 return true;
 
-            lProcurementTime = DataMethods.glGetDBValue(oClientInfo, "ProcurementTime", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+            lProcurementTime = DataMethods.glGetDBValue(oClientInfo, "ProcurementTime", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Setting -1 adds the product's procurement time to the booking date, and setting 2
             // uses the stock-based calculation. Other nonzero values leave the minimum date before
             // the shipment days and the clamps are applied.
@@ -2589,14 +2589,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
             bool  bCalc;
             DateTime dtDeliveryDate = oClientInfo.oClientProperties.dtBookingDate;
 
-            lProductType = DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
-            bCalc = DataMethods.glGetDBValue(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + lProductType.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer) != 0;
+            lProductType = DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            bCalc = DataMethods.glGetDBValue(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + lProductType.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
             if (!bCalc)
                 return dtDeliveryDate;
 
             DateTime dtMinDeliveryDate;
             int lProcurementTime;
-            lProcurementTime = DataMethods.glGetDBValue(oClientInfo, "ProcurementTime", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+            lProcurementTime = DataMethods.glGetDBValue(oClientInfo, "ProcurementTime", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             dtMinDeliveryDate = dtDeliveryDate.AddDays(lProcurementTime);
 
             // A procurement time of zero returns the booking date without any stock check.
@@ -2629,7 +2629,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             lDivisionNr = oEvars.get_lProp("DivisionNr", 0);
             lDivisionNr2 = oEvars.get_lProp("DivisionNr2", 0);
 
-            decimal cStock = DataMethods.gcGetDBValue(oClientInfo, "Stock", "tdProductStockInfo WITH (NOLOCK)", "DivisionNr=" + lDivisionNr.ToString() + " AND ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+            decimal cStock = DataMethods.gcGetDBValue(oClientInfo, "Stock", "tdProductStockInfo WITH (NOLOCK)", "DivisionNr=" + lDivisionNr.ToString() + " AND ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Disponierender Bestand
             cStock = cStock - Stock.StockMain.StockProductInfo.gcGetWarehouseStockNoDispo(oClientInfo, lProductID, lVariantID, lDivisionNr);
 
@@ -2642,7 +2642,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 sWhere = sWhere.gsClauseAnd("DivisionNr=" + lDivisionNr2.ToString());
 
             sWhere = sWhere.gsClauseAnd("DeliveryDate<" + dtMinDeliveryDate.gs2Sql());
-            decimal cReserve = DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductPlanning WITH (NOLOCK)", sWhere, 0, PublicEnums.wfEnumDataSources.wfServer);
+            decimal cReserve = DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductPlanning WITH (NOLOCK)", sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Stock counts as enough once the free stock minus planned outflows before the
             // earliest procurement date covers the quantity. In that case the booking date is
             // returned.
@@ -2660,7 +2660,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesCalcDeliveryDateOnlyConfirmed", false, 0, 0))
                 sWhere = sWhere.gsClauseAnd("(PlanningType<>1 OR Quantity>0 OR IsConfirmed<>0)");
             sWhereDate = sWhere.gsClauseAnd("DeliveryDate<" + dtMinDeliveryDate.gs2Sql());
-            rs = DataMethods.gfrsGetFastRecordset(oClientInfo, "DeliveryDate", "tdProductPlanning", sWhereDate, "DeliveryDate", "DeliveryDate DESC", PublicEnums.wfEnumDataSources.wfServer);
+            rs = DataMethods.gfrsGetFastRecordset(oClientInfo, "DeliveryDate", "tdProductPlanning", sWhereDate, "DeliveryDate", "DeliveryDate DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Planning dates are walked newest first, below the earliest procurement date. The
             // last date at which stock still covers the quantity is kept, and the walk stops at
@@ -2668,7 +2668,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             while (!rs.EOF)
             {
                 sWhereDate = sWhere.gsClauseAnd("DeliveryDate<=" + rs[0].dtValue.gs2Sql());
-                cReserve = DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductPlanning WITH (NOLOCK)", sWhereDate, 0, PublicEnums.wfEnumDataSources.wfServer);
+                cReserve = DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductPlanning WITH (NOLOCK)", sWhereDate, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (cStock - cReserve >= cBaseQuantity)
                 {
                     dtDelDate = rs[0].dtValue;
@@ -2773,7 +2773,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (lProductID == 0)
                 return true;
 
-            Recordset rsData = DataMethods.grsGetDBRecordset(oClientInfo, String.Join(",", saFieldsCopy), "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+            Recordset rsData = DataMethods.grsGetDBRecordset(oClientInfo, String.Join(",", saFieldsCopy), "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (rsData.EOF)
                 return true;
 
@@ -2812,7 +2812,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         /// <param name="oPos">Position</param>
         public static bool gbRefreshProductAttributes(ClientInfo oClientInfo, SalesOrder oOrder, SalesOrderPos oPos)
         {
-            Recordset rsData = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", "EntityID=2000 AND RecordID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+            Recordset rsData = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", "EntityID=2000 AND RecordID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (rsData.EOF)
                 return true;
 
@@ -2846,7 +2846,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             {
                 int iTextID = DataTypeFunctions.glCInt(sTextID);
                 if (iTextID == 0) continue;
-                string sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderPosTexts", "TextID=" + iTextID.ToString(), "", PublicEnums.wfEnumDataSources.wfServer);
+                string sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderPosTexts", "TextID=" + iTextID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (StringFunctions.LCase(StringFunctions.Left(sText, 5)) != "<div>")
                     sText = "<div>" + sText + "</div>";
 
@@ -2874,7 +2874,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             int lFlag = Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "Projects_CostCenterSalesOrders", false, 0, 0);
             if (lFlag > 0)
             {
-                int lCenter = DataMethods.glGetDBValue(oClientInfo, "CostCenter", "tdProjects", "ProjectID=" + lProjectID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                int lCenter = DataMethods.glGetDBValue(oClientInfo, "CostCenter", "tdProjects", "ProjectID=" + lProjectID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lCenter != 0)
                 {
                     // Only flag values 2 and 3 put the project's cost center or cost objective
@@ -2889,7 +2889,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             lFlag = Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "Projects_CostObjectiveSalesOrders", false, 0, 0);
             if (lFlag > 0)
             {
-                int lObjective = DataMethods.glGetDBValue(oClientInfo, "CostObjective", "tdProjects", "ProjectID=" + lProjectID.ToString(), 0, PublicEnums.wfEnumDataSources.wfServer);
+                int lObjective = DataMethods.glGetDBValue(oClientInfo, "CostObjective", "tdProjects", "ProjectID=" + lProjectID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lObjective != 0)
                 {
                     if (lFlag == 2 || lFlag == 3)
@@ -2909,7 +2909,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         {
             decimal cWeight;
 
-            Recordset rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "WeightUnit,ProductWeight,ProductNetWeight", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+            Recordset rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "WeightUnit,ProductWeight,ProductNetWeight", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0).ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!rsHlp.EOF)
             {
                 // Net weight is preferred here, and gross weight is the fallback, the reverse of
@@ -2939,9 +2939,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 decimal cWeight;
                 foreach (SalesOrderPosVar oSalesPosVar in oPos.Variants)
                 {
-                    cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantNetWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfServer);
+                    cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantNetWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (cWeight == 0)
-                        cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfServer);
+                        cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     oSalesPosVar.oMember.set_Prop("VariantNetWeight", cWeight);
                 }
@@ -2960,7 +2960,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             foreach (SalesOrderPosComb oPosComb in oCol)
             {
-                rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "WeightUnit,ProductWeight,ProductNetWeight", "tdProducts", "ProductID=" + oPosComb.oMember.get_lProp("ProductID", 0).ToString(), "", "", PublicEnums.wfEnumDataSources.wfServer);
+                rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "WeightUnit,ProductWeight,ProductNetWeight", "tdProducts", "ProductID=" + oPosComb.oMember.get_lProp("ProductID", 0).ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!rsHlp.EOF)
                 {
                     cWeight = rsHlp.get_Item(2).cValue;
@@ -2977,9 +2977,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     foreach (SalesOrderPosCombVar oSalesPosVar in oPosComb.Variants)
                     {
-                        cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantNetWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfServer);
+                        cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantNetWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (cWeight == 0)
-                            cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfServer);
+                            cWeight = DataMethods.gcGetDBValuePQ(oClientInfo, "VariantWeight", "tdProductVariants", "VariantID=@VariantID", new QueryParams("VariantID", oSalesPosVar.oMember.get_lProp("VariantID", 0)), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         oSalesPosVar.oMember.set_Prop("VariantNetWeight", cWeight);
                     }

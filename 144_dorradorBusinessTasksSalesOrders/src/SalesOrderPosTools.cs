@@ -27,7 +27,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
       bHasMainVariants = false; 
       bHasSerialNumbers = false; 
 
-      var oRs = DataMethods.grsGetDBRecordset(oClientInfo, "DimensionType,Mandetory", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+      var oRs = DataMethods.grsGetDBRecordset(oClientInfo, "DimensionType,Mandetory", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
       while (!(oRs.EOF))
       {
         // Dimension type 2 is counted as serial numbers. Every other type counts as a variant, and
@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
     public static string gsGetStockVariantXml(ClientInfo oClientInfo, int lOrderPosID, int lOrderPosCombID, bool bOnlyConfigs, bool bNewPos)
     {
-      int lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourcesSys); 
+      int lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData); 
       if (lOrderID == 0)
         return ""; 
 
@@ -165,7 +165,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
       oVarInfo.oMember.set_Prop("ShowSingle", 0);
       if (!bNewPos)
       {
-        if (DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + oMem.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourcesSys) != 0)
+        if (DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + oMem.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0)
           oVarInfo.oMember.set_Prop("ShowSingle", -1);
       }
 
@@ -174,7 +174,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         var oVarInfoPos = new BusinessTasks.Stock.StockVariants.VariantInfoPos(); 
         oVarInfoPos.cQuantity = oPosVar.oMember.get_cProp("Quantity", 0);
         oVarInfoPos.lVariantID = oPosVar.oMember.get_lProp("VariantID", 0);
-        oVarInfoPos.sVariantDesc = DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" + oVarInfoPos.lVariantID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+        oVarInfoPos.sVariantDesc = DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" + oVarInfoPos.lVariantID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
         foreach (object oIdentGroup in oPosVar.SerialNumbers)
           oVarInfoPos.IdentGroups.Add(oIdentGroup, "", -1, -1); 
@@ -205,7 +205,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
       decimal cQT = 0;
       decimal cQB = 0;
 
-      var bVariantPrices = DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + oMem.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourcesSys) != 0;
+      var bVariantPrices = DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + oMem.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
       SalesOrderPosVar oPosVar; 
       var iPosVarVariantID = 0;
       var iSampleVariantID = 0;
@@ -269,7 +269,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         else 
         {
           decimal cVarConv = DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", "ProductID=" + oMem.get_lProp("ProductID", 0).ToString() + " AND Unit=" +
-            DataTools.gsStr2Sql(sVarUnit), 0, PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+            DataTools.gsStr2Sql(sVarUnit), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
           if (cVarConv <= 0)
             cVarConv = 1;
@@ -367,8 +367,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
         return false; 
 
       var lProductID = oFirstPos.oMember.get_lProp("ProductID", 0);
-      var bVariantPrices = DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourcesSys) != 0;
-      var bIsRessource = DataMethods.gbGetDBValue(oClientInfo, "pt.IsResourceList", "tdProductTypes pt INNER JOIN tdProducts p ON pt.ProductTypeID=p.ProductType", "p.ProductID=" + lProductID.ToString(), false, PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+      var bVariantPrices = DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
+      var bIsRessource = DataMethods.gbGetDBValue(oClientInfo, "pt.IsResourceList", "tdProductTypes pt INNER JOIN tdProducts p ON pt.ProductTypeID=p.ProductType", "p.ProductID=" + lProductID.ToString(), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
       if (bIsRessource)
         bIsRessource = GeneralProperties.gbGetGeneralProperty(oClientInfo, "OrderSplitComponentVariantPos", false, 0, 0);
 
@@ -473,7 +473,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         else
         {
           decimal cVarConv = DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", "ProductID=" + lProductID.ToString() + " AND Unit=" +
-            DataTools.gsStr2Sql(sVarUnit), 0, PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+            DataTools.gsStr2Sql(sVarUnit), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
           if (cVarConv <= 0)
             cVarConv = 1;
@@ -606,7 +606,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
       oVarInfo.oMember.set_Prop("PosID", oMem.get_lProp("StockPosID", 0));
 
       oVarInfo.oMember.set_Prop("ShowSingle", 0);
-      if(DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + oMem.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourcesSys) != 0)
+      if(DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + oMem.get_lProp("ProductID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0)
         oVarInfo.oMember.set_Prop("ShowSingle", -1);
 
 
@@ -620,7 +620,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
           oVarInfoPos.cQuantity = -oVarInfoPos.cQuantity;
 
         oVarInfoPos.lVariantID = oPosVar.oMember.get_lProp("VariantID", 0);
-        oVarInfoPos.sVariantDesc = DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" + oVarInfoPos.lVariantID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+        oVarInfoPos.sVariantDesc = DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" + oVarInfoPos.lVariantID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
         foreach (object oIdentGroup in oPosVar.SerialNumbers)
           oVarInfoPos.IdentGroups.Add(oIdentGroup, "", -1, -1); 
@@ -645,7 +645,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
       var sUnit = oMem.get_sProp("Unit", ""); 
       // The base unit comes from the product record, because the component itself carries none.
-      var sBaseUnit = DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts", "ProductID=" + oMem.get_lProp("ProductID", 0).ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+      var sBaseUnit = DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts", "ProductID=" + oMem.get_lProp("ProductID", 0).ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
       foreach (BusinessTasks.Stock.StockVariants.VariantInfoPos oItem in oVarInfo.VariantPositions)
       {
         var oPosVar = new SalesOrderPosCombVar(); 
@@ -670,7 +670,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         else 
         {
           decimal cVarConv = DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", "ProductID=" + oMem.get_lProp("ProductID", 0).ToString() + " AND Unit=" +
-            DataTools.gsStr2Sql(sVarUnit), 0, PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+            DataTools.gsStr2Sql(sVarUnit), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
           if (cVarConv <= 0)
             cVarConv = 1;
@@ -911,7 +911,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
     {
       var sDim = new FastString(); 
       var bFirst = true;
-      var oFRs = DataMethods.gfrsGetFastRecordset(oClientInfo, "pd.DimensionID", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID", "pd.ProductID=" + lProductID.ToString() + " AND dt.IsCharge=0 AND dt.IsSerialNumber=0", "", "", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+      var oFRs = DataMethods.gfrsGetFastRecordset(oClientInfo, "pd.DimensionID", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID", "pd.ProductID=" + lProductID.ToString() + " AND dt.IsCharge=0 AND dt.IsSerialNumber=0", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
       while (!(oFRs.EOF))
       {
         if (bFirst)
@@ -935,7 +935,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
     {
       var sVariant = new FastString(); 
       var bFirst = true;
-      var oFRs = DataMethods.gfrsGetFastRecordset(oClientInfo, "dc.DimensionID,dc.DimensionValueID", "tdDimensionCombinations dc INNER JOIN tdDimensions d ON dc.DimensionID=d.DimensionID INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID", "dc.VariantID=" + lVariantID.ToString() + " AND dt.IsCharge=0 AND dt.IsSerialNumber=0", "", "", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+      var oFRs = DataMethods.gfrsGetFastRecordset(oClientInfo, "dc.DimensionID,dc.DimensionValueID", "tdDimensionCombinations dc INNER JOIN tdDimensions d ON dc.DimensionID=d.DimensionID INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID", "dc.VariantID=" + lVariantID.ToString() + " AND dt.IsCharge=0 AND dt.IsSerialNumber=0", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
       while (!(oFRs.EOF))
       {
         if (bFirst)
@@ -981,7 +981,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
       if (sShipmentCondition.bIsNullOrEmpty())
         return 0;
 
-      return DataMethods.glGetDBValue(oClientInfo, "ShipmentTimeSales", "tdShipmentConditions", "ShipmentCondName=" + sShipmentCondition.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+      return DataMethods.glGetDBValue(oClientInfo, "ShipmentTimeSales", "tdShipmentConditions", "ShipmentCondName=" + sShipmentCondition.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
     }
 
     /// <summary>
@@ -998,7 +998,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         "tdDimensionCombinations dc " +
         " INNER JOIN tdDimensions d ON dc.DimensionID=d.DimensionID " +
         " INNER JOIN tdCharges c ON dc.DimensionValueID=c.ChargeID",
-        "dc.VariantID=" + lVariantID.ToString() + " AND d.DimensionType=" + ((int)PublicEnums.wfEnumDimensionTypes.DimensionTypeCharge).ToString() + " ", 0, PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+        "dc.VariantID=" + lVariantID.ToString() + " AND d.DimensionType=" + ((int)PublicEnums.wfEnumDimensionTypes.DimensionTypeCharge).ToString() + " ", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
       if (lChargeID == 0)
         return true;
@@ -1008,20 +1008,20 @@ namespace dorrador.BusinessTasks.Sales.Orders
         "INNER JOIN tsDocumentReferenceTypes drt ON dr.TypeID=drt.TypeID AND drt.EntityName='Charges' " +
         "INNER JOIN tdDocuments d ON dr.DocumentID=d.DocumentID " +
         "LEFT JOIN tdDocumentGroups dg ON d.DocumentGroup=dg.DocumentGroupName ",
-        "dr.ReferenceID=" + lChargeID.ToString() + " AND (dg.AddChargeSalesOrderReference=-1)", "", "", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+        "dr.ReferenceID=" + lChargeID.ToString() + " AND (dg.AddChargeSalesOrderReference=-1)", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
       // If the sales order reference type does not exist, -1 is used as its ID.
-      var lOrderTypeRefID = DataMethods.glGetDBValue(oClientInfo, "TypeID", "tsDocumentReferenceTypes", "EntityName='SalesOrders'", -1, PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+      var lOrderTypeRefID = DataMethods.glGetDBValue(oClientInfo, "TypeID", "tsDocumentReferenceTypes", "EntityName='SalesOrders'", -1, PublicEnums.wfEnumDataSources.wfDataSourceData);
       while (!(oDocRefRS.EOF))
       {
         var lDocumentID = oDocRefRS.get_Item("DocumentID").lValue;
         // If the group has order configurations, the document is linked only when one of them
         // matches this order type.
         if (DataMethods.gbDBExists(oClientInfo, "ConfigID", "tdDocumentGroupsOrderConfig",
-          "DocumentGroup=" + oDocRefRS.get_Item("DocumentGroupName").sValue.gs2Sql() + " AND OrderVariant=0", PublicEnums.wfEnumDataSources.wfDataSourcesSys))
+          "DocumentGroup=" + oDocRefRS.get_Item("DocumentGroupName").sValue.gs2Sql() + " AND OrderVariant=0", PublicEnums.wfEnumDataSources.wfDataSourceData))
         {
           //check with type if we have set on documentgroup
-          if (!DataMethods.gbDBExists(oClientInfo, "ConfigID", "tdDocumentGroupsOrderConfig", "DocumentGroup=" + oDocRefRS.get_Item("DocumentGroupName").sValue.gs2Sql() + " AND OrderVariant=0 AND OrderType=" + lOrderType.ToString(), PublicEnums.wfEnumDataSources.wfDataSourcesSys))
+          if (!DataMethods.gbDBExists(oClientInfo, "ConfigID", "tdDocumentGroupsOrderConfig", "DocumentGroup=" + oDocRefRS.get_Item("DocumentGroupName").sValue.gs2Sql() + " AND OrderVariant=0 AND OrderType=" + lOrderType.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
           {
             oDocRefRS.MoveNext();
             continue; 
@@ -1030,7 +1030,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
         // A document that is already linked to this order is skipped, so repeated calls add no
         // duplicate references.
-        if (DataMethods.gbDBExists(oClientInfo, "ReferenceID", "tdDocumentReferences", " DocumentID=" + lDocumentID.ToString() + " AND TypeID=" + lOrderTypeRefID.ToString() + " AND ReferenceID=" + oSalesOrder.lOrderID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourcesSys))
+        if (DataMethods.gbDBExists(oClientInfo, "ReferenceID", "tdDocumentReferences", " DocumentID=" + lDocumentID.ToString() + " AND TypeID=" + lOrderTypeRefID.ToString() + " AND ReferenceID=" + oSalesOrder.lOrderID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
         {
           oDocRefRS.MoveNext();
           continue;
@@ -1063,7 +1063,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
       var lWareID = oPos.oMember.get_lProp("WarehouseID", 0);
       sCountry = DataMethods.gsGetDBValue(oClientInfo, "Country", 
         "tdWarehouses w INNER JOIN tdAddresses a ON w.AddressID=a.AddressID",
-        "WarehouseID=" + lWareID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+        "WarehouseID=" + lWareID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
       if(String.IsNullOrEmpty(sCountry))
         sCountry = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Country", "", oClientInfo.oClientProperties.lDivisionNr);
@@ -1071,7 +1071,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
       //product
       lProdID = oPos.oMember.get_lProp("ProductID", 0);
       sCountryGroup = DataMethods.gsGetDBValue(oClientInfo, "CountryGroup", "tdCountries",
-        "CountryID=" + sCountry.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+        "CountryID=" + sCountry.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
       //If there are variants get DutyRateNumber from these
       foreach (SalesOrderPosVar oVariants in oPos.Variants)
@@ -1115,7 +1115,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         // check if country exists directly
         sDutyRateNr = DataMethods.gsGetDBValue(oClientInfo, "DutyRateNumber", "tdDutyRateNumbers",
           "CountryID=" + sCountry.gs2Sql()
-          + " AND VariantID = " + lVariantID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+          + " AND VariantID = " + lVariantID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
         if (!string.IsNullOrEmpty(sDutyRateNr))        
           return sDutyRateNr;
         
@@ -1124,14 +1124,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
         {
           sDutyRateNr = DataMethods.gsGetDBValue(oClientInfo, "DutyRateNumber", "tdDutyRateNumbers",
             "CountryGroupName=" + sCountryGroup.gs2Sql() + " AND VariantID = " + lVariantID.ToString(),
-            "", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+            "", PublicEnums.wfEnumDataSources.wfDataSourceData);
           if (!(string.IsNullOrEmpty(sDutyRateNr)))
             return sDutyRateNr;
         }
 
         //If there is no rate take from variant (default)
         sDutyRateNr = DataMethods.gsGetDBValue(oClientInfo, "DutyRateNumber", "tdProductVariants",
-          "VariantID=" + lVariantID.ToString(),"", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+          "VariantID=" + lVariantID.ToString(),"", PublicEnums.wfEnumDataSources.wfDataSourceData);
         if (!(string.IsNullOrEmpty(sDutyRateNr)))
           return sDutyRateNr;
       }
@@ -1140,7 +1140,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
       // check if country exists directly
       sDutyRateNr = DataMethods.gsGetDBValue(oClientInfo, "DutyRateNumber", "tdDutyRateNumbers",
         "CountryID=" + sCountry.gs2Sql() + " AND VariantID = 0 AND ProductID="
-        + lProductID.ToString(),"", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+        + lProductID.ToString(),"", PublicEnums.wfEnumDataSources.wfDataSourceData);
       if (!string.IsNullOrEmpty(sDutyRateNr))        
         return sDutyRateNr;
 
@@ -1149,7 +1149,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
       {
         sDutyRateNr = DataMethods.gsGetDBValue(oClientInfo, "DutyRateNumber", "tdDutyRateNumbers",
           "CountryGroupName=" + sCountryGroup.gs2Sql() + " AND VariantID = 0 AND ProductID="
-          + lProductID.ToString(),"", PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+          + lProductID.ToString(),"", PublicEnums.wfEnumDataSources.wfDataSourceData);
         if (!(string.IsNullOrEmpty(sDutyRateNr)))
             return sDutyRateNr;
       }
@@ -1157,7 +1157,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
       //If there is no rate take from product (default)
       sDutyRateNr = DataMethods.gsGetDBValue(oClientInfo, "DutyRateNumber", "tdProducts",
         "ProductID=" + lProductID.ToString(), "", 
-        PublicEnums.wfEnumDataSources.wfDataSourcesSys);
+        PublicEnums.wfEnumDataSources.wfDataSourceData);
       if (!(string.IsNullOrEmpty(sDutyRateNr)))
           return sDutyRateNr;
 

@@ -156,7 +156,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             // Reads through the record cache, so a type loaded once may not reflect later edits to
             // tdSalesOrderTypes until the cache is refreshed.
             rs = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdSalesOrderTypes",
-                                        "OrderType=" + lOrderTypeIn, "", "", PublicEnums.wfEnumDataSources.clsData);
+                                        "OrderType=" + lOrderTypeIn, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // No row for this order type leaves every field at its previous value and returns
             // false; callers must check the result before using the object.
             if (rs.EOF)
@@ -234,7 +234,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 	                                                "	( ISNULL(csos.InvoiceTo,0)=0  AND ISNULL(csos.CentralTransactor,0)<>0 AND csos.CustomerID=ISNULL(ct.TransactorCustomerID,c.CustomerID) ) OR " + StringFunctions.vbCrLf() +
 	                                                "	( ISNULL(csos.InvoiceTo,0)<>0 AND ISNULL(csos.CentralTransactor,0)<>0 AND csos.CustomerID=ISNULL(c.InvoiceTo,c.CustomerID) AND csos.CustomerID=ISNULL(ct.TransactorCustomerID,c.CustomerID) ) " + StringFunctions.vbCrLf(),
                                                     "c.CustomerID=" + lCustomerID + " AND csos.OrderType=" + lOrderType,
-                                                    0, PublicEnums.wfEnumDataSources.clsData);
+                                                    0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             return lOrderState;
         }
     } // public class SalesOrderType

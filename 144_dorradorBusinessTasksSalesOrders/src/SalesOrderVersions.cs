@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             // The per-type switch is only a starting value; before-event handlers may turn
             // versioning on or off through the SaveVersions property.
-            bSaveVersions = DataMethods.gbGetDBValue(oClientInfo, "SaveVersions", "tdSalesOrderTypes", "OrderType=" + oOrder.oMember.get_lProp("OrderType", 0), false, PublicEnums.wfEnumDataSources.clsData);
+            bSaveVersions = DataMethods.gbGetDBValue(oClientInfo, "SaveVersions", "tdSalesOrderTypes", "OrderType=" + oOrder.oMember.get_lProp("OrderType", 0), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             DynamicObject oParams = new DynamicObject();
             oParams.set_Prop("Order", oOrder);
@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                           "MAX(VersionNumber)",
                                           "tdSalesOrderVersions",
                                           "OrderID=" + oOrder.lOrderID,
-                                          0, PublicEnums.wfEnumDataSources.clsData);
+                                          0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             lNewVersionNumber = lMaxVersionNumber + 1;
             lVerionID = RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderVersions");
             sSql =  "INSERT INTO tdSalesOrderVersions" +

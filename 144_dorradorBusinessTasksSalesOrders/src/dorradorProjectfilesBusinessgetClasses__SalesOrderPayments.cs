@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             if (oRS.EOF)
             {
-                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler bei der Ermittlung der Zahlungskondition."), "", PublicEnums.wfEnumErrorTypes.Error);
+                        oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler bei der Ermittlung der Zahlungskondition."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
             else

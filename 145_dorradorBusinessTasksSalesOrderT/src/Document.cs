@@ -573,7 +573,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 			mSetTradePartyFromGeneralProperties(oClientInfo, oSupplyChainTradeAgreement.SellerTradeParty, lDivisionNr);
 
 			// The customer's reference number is added as a seller party ID.
-			string sVaNr = DataMethods.gsGetDBValue(oClientInfo, "ReferenceNumber", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.std_DataSourceTables);
+			string sVaNr = DataMethods.gsGetDBValue(oClientInfo, "ReferenceNumber", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if(!string.IsNullOrEmpty(sVaNr))
 				{
 				oSupplyChainTradeAgreement.SellerTradeParty.ID.Add(new IDType(sVaNr));
@@ -581,7 +581,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 
 			oTradeParty = oSupplyChainTradeAgreement.BuyerTradeParty;
 
-			string sDUNSNumber = DataMethods.gsGetDBValue(oClientInfo, "a.DUNSNumber", "tdAddresses a INNER JOIN tdCustomers c ON a.AddressID=c.AddressID", "c.CustomerID=" + lCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.std_DataSourceTables);
+			string sDUNSNumber = DataMethods.gsGetDBValue(oClientInfo, "a.DUNSNumber", "tdAddresses a INNER JOIN tdCustomers c ON a.AddressID=c.AddressID", "c.CustomerID=" + lCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if(!string.IsNullOrEmpty(sDUNSNumber))
 				oTradeParty.GlobalID.Add(new IDType(sDUNSNumber, "0060"));
 
@@ -622,12 +622,12 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 				int lInvoiceTo = oMember.get_lProp("InvoiceTo", 0);
 				if(lInvoiceTo > 0)
 					{
-					sBuyerReference = DataMethods.gsGetDBValue(oClientInfo, "BuyerReference", "tdCustomers", "CustomerID=" + lInvoiceTo.ToString(), "", PublicEnums.wfEnumDataSources.std_DataSourceTables);
+					sBuyerReference = DataMethods.gsGetDBValue(oClientInfo, "BuyerReference", "tdCustomers", "CustomerID=" + lInvoiceTo.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					}
 				}
 			if(string.IsNullOrWhiteSpace(sBuyerReference))
 				{
-				sBuyerReference = DataMethods.gsGetDBValue(oClientInfo, "BuyerReference", "tdCustomers", "CustomerID=" + oMember.get_lProp("CustomerID", 0).ToString(), "", PublicEnums.wfEnumDataSources.std_DataSourceTables);
+				sBuyerReference = DataMethods.gsGetDBValue(oClientInfo, "BuyerReference", "tdCustomers", "CustomerID=" + oMember.get_lProp("CustomerID", 0).ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				}
 			if(!string.IsNullOrWhiteSpace(sBuyerReference))
 				{
@@ -790,10 +790,10 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 			DynamicObject oCompany = ZUGFeRDHelper.getMainGeneralProperties(oClientInfo, lDivisionNr);
 			DynamicObject oHoldingCompany = ZUGFeRDHelper.getMainGeneralProperties(oClientInfo, 0);
 
-			string sTaxNumber = DataMethods.gsGetDBValue(oClientInfo, "TaxNumber", "tdDivisions", "DivisionID=" + lDivisionNr.ToString(), "", PublicEnums.wfEnumDataSources.std_DataSourceTables);
+			string sTaxNumber = DataMethods.gsGetDBValue(oClientInfo, "TaxNumber", "tdDivisions", "DivisionID=" + lDivisionNr.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if(string.IsNullOrEmpty(sTaxNumber)) sTaxNumber = oHoldingCompany.get_sProp("TaxNumber", "");
 			
-			string sEUVATNumber = DataMethods.gsGetDBValue(oClientInfo, "EUVATNumber", "tdDivisions", "DivisionID=" + lDivisionNr.ToString(), "", PublicEnums.wfEnumDataSources.std_DataSourceTables);
+			string sEUVATNumber = DataMethods.gsGetDBValue(oClientInfo, "EUVATNumber", "tdDivisions", "DivisionID=" + lDivisionNr.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if(string.IsNullOrEmpty(sEUVATNumber)) sEUVATNumber = oHoldingCompany.get_sProp("EUVATNumber", "");
 			
 			string sSupplierStreet = oCompany.get_sProp("Street", "");
@@ -864,7 +864,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 				case "PA":
 					int lInvoiceTo = oMember.get_lProp("InvoiceTo", 0);
 					if(lInvoiceTo != 0)
-						sCustomerNr = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + lInvoiceTo.ToString(), "", PublicEnums.wfEnumDataSources.std_DataSourceTables);
+						sCustomerNr = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + lInvoiceTo.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					break;
 				case "SA":
 					break;
@@ -1086,8 +1086,8 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 				TextType oPaymentConditionText = null;
 				if(PaymentCondition > 0)
 					{
-					sPaymentConditionText = DataMethods.gsGetDBValue(oClientInfo, "ConditionDesc", "tdPaymentConditions", "ConditionID=" + PaymentCondition.ToString(), "", PublicEnums.wfEnumDataSources.std_DataSourceTables);
-					string sPaymentConditionShortText = DataMethods.gsGetDBValue(oClientInfo, "ConditionShortDesc", "tdPaymentConditions", "ConditionID=" + PaymentCondition.ToString(), "", PublicEnums.wfEnumDataSources.std_DataSourceTables);
+					sPaymentConditionText = DataMethods.gsGetDBValue(oClientInfo, "ConditionDesc", "tdPaymentConditions", "ConditionID=" + PaymentCondition.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+					string sPaymentConditionShortText = DataMethods.gsGetDBValue(oClientInfo, "ConditionShortDesc", "tdPaymentConditions", "ConditionID=" + PaymentCondition.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if(!string.IsNullOrEmpty(sPaymentConditionShortText))
 						oPaymentConditionText = new TextType(sPaymentConditionShortText);
 					}
@@ -1216,7 +1216,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 				// The collection type of the default payment decides the code. The checks run in
 				// this order: credit card, payment system, bank account (direct debit, which also
 				// adds the debtor account), payment allowed, undefined.
-				Recordset oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCollectionTypes", "CollectionTypeID=" + Extensions.gs2Sql(oSalesOrderPayment.oMember.get_sProp("CollectionType", "")), "", "", PublicEnums.wfEnumDataSources.std_DataSourceTables);
+				Recordset oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCollectionTypes", "CollectionTypeID=" + Extensions.gs2Sql(oSalesOrderPayment.oMember.get_sProp("CollectionType", "")), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if(oRecordset.EOF)
 					oTradeSettlementPaymentMeanType.TypeCode.Value = ((int)ZUGFeRDEnums.wfPaymentMeansCode.Instrumentnichtdefiniert).ToString();
 				else

@@ -143,7 +143,7 @@ namespace dorrador.BusinessTasks.Sales.POS
 
             Recordset oAddressesRS = DataMethods.grsGetDBRecordset(oClientInfo,
                 "ResultID,Name1,Street,PostalCode,City,Country,PhoneNr,FaxNr,EMail,Homepage",
-                "tdPOSTempExternalAddressSearch", sFilter, "", sOrderBy, PublicEnums.wfEnumDataSources.enDBMaster);
+                "tdPOSTempExternalAddressSearch", sFilter, "", sOrderBy, PublicEnums.wfEnumDataSources.wfDataSourceData);
             return JSONTools.gsRecordsetToJSON(oAddressesRS);
         }
 

@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             // yields the default 0.
             int lDimensionID = DataMethods.glGetDBValue(oClientInfo, "d.DimensionID", 
               "tdProductDimensions pd INNER JOIN tdDimensions d ON d.DimensionID=pd.DimensionID INNER JOIN tdDimensionTypes dt ON dt.DimensionTypeID=d.DimensionType", //tables 
-              "pd.ProductID=" + lProductID.ToString() + " AND dt.IsSerialNumber=0 AND dt.IsCharge=0", 0, Sys.Data.PublicEnums.wfEnumDataSources.POSData); 
+              "pd.ProductID=" + lProductID.ToString() + " AND dt.IsSerialNumber=0 AND dt.IsCharge=0", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); 
             return lDimensionID>0;
         }
 
@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             // several match, one of them is returned.
             int lDimensionID = DataMethods.glGetDBValue(oClientInfo, "d.DimensionID",
               "tdProductDimensions pd INNER JOIN tdDimensions d ON d.DimensionID=pd.DimensionID INNER JOIN tdDimensionTypes dt ON dt.DimensionTypeID=d.DimensionType", //tables 
-              "pd.ProductID=" + lProductID.ToString() + " AND dt.IsSerialNumber=0 AND dt.IsCharge=-1", 0, Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+              "pd.ProductID=" + lProductID.ToString() + " AND dt.IsSerialNumber=0 AND dt.IsCharge=-1", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return lDimensionID;
         }
 
@@ -88,7 +88,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             // is none.
             int lDimensionID = DataMethods.glGetDBValue(oClientInfo, "d.DimensionID",
               "tdProductDimensions pd INNER JOIN tdDimensions d ON d.DimensionID=pd.DimensionID INNER JOIN tdDimensionTypes dt ON dt.DimensionTypeID=d.DimensionType", //tables 
-              "pd.ProductID=" + lProductID.ToString() + " AND dt.IsSerialNumber=-1 AND dt.IsCharge=0", 0, Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+              "pd.ProductID=" + lProductID.ToString() + " AND dt.IsSerialNumber=-1 AND dt.IsCharge=0", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return lDimensionID;
         }
 
@@ -110,7 +110,7 @@ namespace dorrador.BusinessTasks.Sales.POS
                 string sValues = string.Empty;
                 // "1=2" returns no rows. The recordset only supplies the table's columns for
                 // building the field and value lists.
-                Recordset oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTableName, "1=2", "", "", Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+                Recordset oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTableName, "1=2", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oDynObj, oRS, sExcludeFields, ref sFields, ref sValues);
                 oRS.Close();
@@ -176,7 +176,7 @@ namespace dorrador.BusinessTasks.Sales.POS
                 // The global setting is used when the till has none, or when no till is found for
                 // the user.
                 int lPOSID = glGetCurrentPointOfSaleID(oClientInfo);
-                int lCustomerID = DataMethods.glGetDBValue(oClientInfo, "POSDefaultCustomerID", "tdPOSPointOfSales", "PointOfSaleID=" + lPOSID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+                int lCustomerID = DataMethods.glGetDBValue(oClientInfo, "POSDefaultCustomerID", "tdPOSPointOfSales", "PointOfSaleID=" + lPOSID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lCustomerID != 0)
                 {
                     return lCustomerID;
@@ -193,7 +193,7 @@ namespace dorrador.BusinessTasks.Sales.POS
         {
             // Returns the active till whose UserAccount is the current user, or 0 when there is
             // none. If several tills match, only one ID is returned.
-            return DataMethods.glGetDBValue(oClientInfo, "PointOfSaleID", "tdPOSPointOfSales", "InActive=0 AND UserAccount=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), 0, Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+            return DataMethods.glGetDBValue(oClientInfo, "PointOfSaleID", "tdPOSPointOfSales", "InActive=0 AND UserAccount=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         /// <summary>
@@ -269,7 +269,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             string sFrom = "tdPOSPointOfSales pos";
             string sWhere = "pos.PointOfSaleID=" + lPOSID.ToString();
             string sOrder = "";
-            Recordset oPOSConfigRS = DataMethods.grsGetDBRecordset(oClientInfo, sColumnNames, sFrom, sWhere, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+            Recordset oPOSConfigRS = DataMethods.grsGetDBRecordset(oClientInfo, sColumnNames, sFrom, sWhere, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Values are only derived when a till row was found. Otherwise the JSON is built from
             // the empty recordset.
@@ -304,7 +304,7 @@ namespace dorrador.BusinessTasks.Sales.POS
                 int lTemplateCustomerID = glGetSettingValue(oClientInfo, MainConfigSettings.TemplateCustomerID);
                 if (lTemplateCustomerID > 0)
                 {
-                    Recordset oTemplateCustomer = DataMethods.grsGetDBRecordset(oClientInfo, "a.Country, c.CustomerGroup", "tdCustomers c INNER JOIN tdAddresses a ON a.AddressID=c.AddressID", "c.CustomerID=" + lTemplateCustomerID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+                    Recordset oTemplateCustomer = DataMethods.grsGetDBRecordset(oClientInfo, "a.Country, c.CustomerGroup", "tdCustomers c INNER JOIN tdAddresses a ON a.AddressID=c.AddressID", "c.CustomerID=" + lTemplateCustomerID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!oTemplateCustomer.EOF)
                     {
                         oPOSConfigRS.get_Item("DefaultCountry").Value = oTemplateCustomer.get_Item("Country").sValue;
@@ -337,8 +337,8 @@ namespace dorrador.BusinessTasks.Sales.POS
 
                 //EmailConfig: Es müssen beide Felder EmailText und ReceiptPrintForm befüllt
                 //sein, sonst bricht einiges im Responsive ab, da es auch das E-Mail Körperfeld benutzt
-                int iEmailTextID = DataMethods.glGetDBValue(oClientInfo, "MailTemplateID", "tdPOSPointOfSales", "PointOfSaleID=" + glGetCurrentPointOfSaleID(oClientInfo).ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.POSData);
-                int iPrintFormID = DataMethods.glGetDBValue(oClientInfo, "PrintFormID", "tdPOSPointOfSales", "PointOfSaleID=" + glGetCurrentPointOfSaleID(oClientInfo).ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+                int iEmailTextID = DataMethods.glGetDBValue(oClientInfo, "MailTemplateID", "tdPOSPointOfSales", "PointOfSaleID=" + glGetCurrentPointOfSaleID(oClientInfo).ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                int iPrintFormID = DataMethods.glGetDBValue(oClientInfo, "PrintFormID", "tdPOSPointOfSales", "PointOfSaleID=" + glGetCurrentPointOfSaleID(oClientInfo).ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (iEmailTextID != 0 && iPrintFormID != 0)
                 {
                     oPOSConfigRS.get_Item("EmailConfig").Value = 1;
@@ -367,7 +367,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             // no row for this currency.
             int lAccountID = DataMethods.glGetDBValue(oClientInfo, sField, "tdPOSPointOfSaleCurrencies",
                 "PointOfSaleID=" + POSTools.glGetCurrentPointOfSaleID(oClientInfo).ToString() + " AND CurrUnit=" + sCurrUnit.gs2Sql(),0,
-                Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+                Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return lAccountID;
         }
@@ -384,10 +384,10 @@ namespace dorrador.BusinessTasks.Sales.POS
         {
             //zuerst versuchen, den passenden Account zum pos zu finden
             int lImpersonalAccount = DataMethods.glGetDBValue(oClientInfo, "ImpersonalAccount", "tdPOSPaymentConditionImpersonalAccounts", "ConditionID=" + lPaymentConditionID.ToString() + " AND CurrUnit=" + sCurrUnit.gs2Sql() + " AND PointOfSaleID=" + POSTools.glGetCurrentPointOfSaleID(oClientInfo).ToString(), 0,
-                    Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+                    Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             //wenn es nicht klappt, ein Datensatz ohne pos hinterlegt wurde holen
             if (lImpersonalAccount == 0) lImpersonalAccount = DataMethods.glGetDBValue(oClientInfo, "ImpersonalAccount", "tdPOSPaymentConditionImpersonalAccounts", "ConditionID=" + lPaymentConditionID.ToString() + " AND CurrUnit=" + sCurrUnit.gs2Sql() + " AND ISNULL(PointOfSaleID,0)=0", 0,
-                    Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+                    Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return lImpersonalAccount;
         }
@@ -403,10 +403,10 @@ namespace dorrador.BusinessTasks.Sales.POS
         {
             //zuerst versuchen, den passenden Konto zur POS zu finden
             int lPaymentConditionID = DataMethods.glGetDBValue(oClientInfo, "ConditionID", "tdPOSPaymentConditionImpersonalAccounts", "ImpersonalAccount=" + lAccountID.ToString() + " AND CurrUnit=" + sCurrUnit.gs2Sql() + " AND PointOfSaleID=" + POSTools.glGetCurrentPointOfSaleID(oClientInfo).ToString(), 0,
-                    Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+                    Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             //wenn es nicht klappt, ein Datensatz ohne pos hinterlegt wurde holen
             if (lPaymentConditionID == 0) lPaymentConditionID = DataMethods.glGetDBValue(oClientInfo, "ConditionID", "tdPOSPaymentConditionImpersonalAccounts", "ImpersonalAccount=" + lAccountID.ToString() + " AND CurrUnit=" + sCurrUnit.gs2Sql() + " AND ISNULL(PointOfSaleID,0)=0", 0,
-                    Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+                    Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             return lPaymentConditionID;
         }
@@ -472,7 +472,7 @@ namespace dorrador.BusinessTasks.Sales.POS
         /// </summary>
         public static string gsGetEntityDefaultEditCmd(ClientInfo oClientInfo, string sEntityName)
         {
-            string sEntityDefaultEditCmd = DataMethods.gsGetDBValue(oClientInfo, "DefaultEditCmd", "tsEntities", "EntityName=" + DataTools.gsStr2Sql(sEntityName), "", Sys.Data.PublicEnums.wfEnumDataSources.SysData);
+            string sEntityDefaultEditCmd = DataMethods.gsGetDBValue(oClientInfo, "DefaultEditCmd", "tsEntities", "EntityName=" + DataTools.gsStr2Sql(sEntityName), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // When no command is stored for the entity, the link is just the root, "/IE50/" and
             // the separator added below.
             sEntityDefaultEditCmd = oClientInfo.sWebPageRoot + "/IE50/" + sEntityDefaultEditCmd;
@@ -508,7 +508,7 @@ namespace dorrador.BusinessTasks.Sales.POS
         /// </summary>
         public static string gsGetEntityDefaultNewCmd(ClientInfo oClientInfo, string sEntityName)
         {
-            string sEntityDefaultNewCmd = DataMethods.gsGetDBValue(oClientInfo, "DefaultNewCmd", "tsEntities", "EntityName=" + DataTools.gsStr2Sql(sEntityName), "", Sys.Data.PublicEnums.wfEnumDataSources.SysData);
+            string sEntityDefaultNewCmd = DataMethods.gsGetDBValue(oClientInfo, "DefaultNewCmd", "tsEntities", "EntityName=" + DataTools.gsStr2Sql(sEntityName), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             sEntityDefaultNewCmd = oClientInfo.sWebPageRoot + "/IE50/" + sEntityDefaultNewCmd;
             if (sEntityDefaultNewCmd.Contains("?"))
                 sEntityDefaultNewCmd += "&";
@@ -558,7 +558,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             string sClause = "so.OrderState IN (1,3) AND so.POSPointOfSaleID=" + lPOSID.ToString();
 
             //Berücksichtigung der Kassenschnitte
-            if (DataMethods.gbDBExists(oClientInfo, "CloseID", "tdPOSClose", "PointOfSaleID=" + lPOSID.ToString(), Sys.Data.PublicEnums.wfEnumDataSources.POSData))
+            if (DataMethods.gbDBExists(oClientInfo, "CloseID", "tdPOSClose", "PointOfSaleID=" + lPOSID.ToString(), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 // After the first closing of this till, only orders changed since the latest close
                 // date and not yet assigned to any closing are included.

@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             // between pages.
             Recordset oRS = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sColumns,
                                                                   sDataSource, sWhereClause, "", sOrderClause,
-                                                                  Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+                                                                  Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Only the rows of the requested page are touched. Filters and sorting in the database
             // work on the stored, unsigned amount.
             while (!oRS.EOF)
@@ -168,7 +168,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             string sWhereClause = msGetClause(oClientInfo, sParams);
 
             // Count with the same tables and clause as the body.
-            lCount = DataMethods.glGetDBCount(oClientInfo, sDataSource, sWhereClause, "*", Sys.Data.PublicEnums.wfEnumDataSources.POSData);
+            lCount = DataMethods.glGetDBCount(oClientInfo, sDataSource, sWhereClause, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lCount > 0)
             {
                 lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfLargePageSize);

@@ -19,7 +19,7 @@ namespace dorrador.BusinessTasks.Sales.POS
 								    "tdPOSClose ka   LEFT JOIN tdEmployees e ON e.EmployeeID=ka.EmployeeID" +
 								    "   LEFT JOIN tdAddresses a ON a.AddressID=e.AddressID" +
                                     "   LEFT JOIN tdPOSPointOfSales pos ON pos.PointOfSaleID=ka.PointOfSaleID",
-									"ka.CloseID=" + mlGetAbschlussIDFromParams(sParams).ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDSPreferred);
+									"ka.CloseID=" + mlGetAbschlussIDFromParams(sParams).ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// If no closing matches the ID, the caption is only the translated title.
 			if (!rstClose.EOF)
@@ -79,7 +79,7 @@ namespace dorrador.BusinessTasks.Sales.POS
 			string sOrderBy = "so.CurrUnit, sotx.TaxKey, sotx.TaxRate";
 			string sGroup = "so.CurrUnit, sotx.TaxKey, sotx.TaxRate";
 
-			rstRptBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sColumns, sTables, sClause, sOrderBy, sGroup, Sys.Data.PublicEnums.wfEnumDataSources.wfDSPreferred);
+			rstRptBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sColumns, sTables, sClause, sOrderBy, sGroup, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			return rstRptBody;
 
 		}
@@ -107,7 +107,7 @@ namespace dorrador.BusinessTasks.Sales.POS
 			// value into a SQL string literal.
 			sClause = DataTools.gsClauseAnd(sClause, "so.CurrUnit=" + DataTools.gsStr2Sql(vntGroupValue.ToString()));
 
-			rstRptBody = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sTables, sClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDSPreferred);
+			rstRptBody = DataMethods.grsGetDBRecordset(oClientInfo, sColumns, sTables, sClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			oFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Total " + vntGroupValue.ToString()), Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 			oFooter.gAddItem(StringFunctions.Format(rstRptBody["TaxBaseOrder"].cValue, "#,##0.00"), Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.Sales.POS
 
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			int lRecordCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDSPreferred);
+			int lRecordCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (lRecordCount > 0)
 			{

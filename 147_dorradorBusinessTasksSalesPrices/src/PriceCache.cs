@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
       // formatted with Str the same way mFillCache stores it, so the lookup matches the inserted
       // row.
       sConditions = "CustomerID=" + lCustomerID + " AND ProductID=" + lProductID + " AND Quantity=" + Str(cQuantity) + " AND VariantID=" + lVariantID;
-      oPriceCacheValues = DataMethods.grsGetDBRecordset(oClientInfo, "Discount,CacheDate", "tdPriceCache", sConditions, "", "", PublicEnums.wfEnumDataSources.wfSQLDatabase);
+      oPriceCacheValues = DataMethods.grsGetDBRecordset(oClientInfo, "Discount,CacheDate", "tdPriceCache", sConditions, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
       if (oPriceCacheValues.EOF)
       {
         decimal dummy = 0.0m;
@@ -120,7 +120,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
       // calculated anew.
       if (!bUseCache(oClientInfo)) return SalesPrices.gcGetProductPrice(oClientInfo, lCustomerID, lProductID, cQuantity, lVariantID);
       sConditions = "CustomerID=" + lCustomerID + " AND ProductID=" + lProductID + " AND Quantity=" + Str(cQuantity) + " AND VariantID=" + lVariantID;
-      oPriceCacheValues = DataMethods.grsGetDBRecordset(oClientInfo, "Price,CacheDate", "tdPriceCache", sConditions, "", "", PublicEnums.wfEnumDataSources.wfSQLDatabase);
+      oPriceCacheValues = DataMethods.grsGetDBRecordset(oClientInfo, "Price,CacheDate", "tdPriceCache", sConditions, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
       if (oPriceCacheValues.EOF)
       {
         decimal dummy = 0.0m;

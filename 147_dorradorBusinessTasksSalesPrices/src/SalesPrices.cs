@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
          
          // Suchen des Preises 
-         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "PriceDecimals,CurrUnit,CustomerUnit", "tdProductCustomers", sFilter, "", "", PublicEnums.wfEnumDataSources.DB);
+         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "PriceDecimals,CurrUnit,CustomerUnit", "tdProductCustomers", sFilter, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
          // Without a customer product row there is no customer price. The method returns 0 at once
          // and raises no hook.
          if (oRecordset.EOF)
@@ -73,7 +73,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          sPriceCurrUnit = (string) oRecordset.get_Fields("CurrUnit").sValue;
          // The net/gross flag of a customer price comes from the customer master, not from the
          // price row.
-         bCustomerPriceType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.DB) != 0;
+         bCustomerPriceType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
          lDecimals = (int) oRecordset.get_Fields("PriceDecimals").lValue;
          oRecordset.Close();
 
@@ -87,7 +87,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                                                         sFilter + " AND Quantity<=" + DataTypeFunctions.Str(cQuantity) + " AND VariantID=" + lVariantID.ToString(),
                                                         "",
                                                         "Quantity DESC",
-                                                        PublicEnums.wfEnumDataSources.DB);
+                                                        PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRecordset.EOF)
                {
                cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
@@ -121,7 +121,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                    " AND Quantity<=" +
                    DataTypeFunctions.Str(cQuantity) +
                    " AND VariantID=0";
-         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price, PriceID", "tdProductCustomerPrices", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price, PriceID", "tdProductCustomerPrices", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (!oRecordset.EOF)
             {
             cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
@@ -219,7 +219,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          Recordset oRecordset;
 
          // Den Gültigkeitszeitraum des Projektes ermitteln
-         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "PricesValidFrom,PricesValidTo", "tdProjects", "ProjectID=" + lProjectID.ToString(), "", "", PublicEnums.wfEnumDataSources.DB);
+         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "PricesValidFrom,PricesValidTo", "tdProjects", "ProjectID=" + lProjectID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (oRecordset.EOF)
             return 0;
 
@@ -242,7 +242,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                                                     sFilter,
                                                     "",
                                                     "",
-                                                    PublicEnums.wfEnumDataSources.DB);
+                                                    PublicEnums.wfEnumDataSources.wfDataSourceData);
 
          if (oRecordset.EOF)
             return 0;
@@ -250,7 +250,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          string sPriceCurrUnit = oRecordset.get_Fields("CurrUnit").sValue;
 
          // The net/gross flag is read from the customer record, not from the project.
-         bool bProductPriceType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.DB) != 0;
+         bool bProductPriceType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
          lDecimals = (int) oRecordset.get_Fields("PriceDecimals").lValue;
 
          oRecordset.Close();
@@ -260,7 +260,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             {
             // The variant query has no quantity filter. The row with the largest break is used
             // whatever quantity is ordered.
-            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdProductProjectPrices", sFilter + " AND VariantID=" + lVariantID.ToString(), "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdProductProjectPrices", sFilter + " AND VariantID=" + lVariantID.ToString(), "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRecordset.EOF)
                {
                cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
@@ -282,7 +282,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          // The project filter is extended in place. The quantity and variant conditions are
          // appended to the project and product condition.
          sFilter = sFilter + " AND Quantity<=" + DataTypeFunctions.Str(cQuantity) + " AND VariantID=0";
-         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdProductProjectPrices", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdProductProjectPrices", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (!oRecordset.EOF)
             {
             cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
@@ -382,7 +382,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          // must pass gbValid for the date, or the search moves on to the next source.
          if (lProjectID != 0)
             {
-            lPriceList = DataMethods.glGetDBValueCache(oClientInfo, "Pricelist", "tdProjects", "ProjectID=" + lProjectID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+            lPriceList = DataMethods.glGetDBValueCache(oClientInfo, "Pricelist", "tdProjects", "ProjectID=" + lProjectID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // A project list that is inactive or outside its dates is dropped here. The customer's
             // own lists then get their turn.
             if ((lPriceList != 0) &&
@@ -395,8 +395,8 @@ namespace dorrador.BusinessTasks.Sales.Prices
             {
             // Only the product's ProductGroup is matched against the customer's group settings.
             // Parent product groups are not searched at this step.
-            string sPriceGroup = DataMethods.gsGetDBValueCache(oClientInfo, "ProductGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
-            lPriceList = DataMethods.glGetDBValueCache(oClientInfo, "PricelistID", "tdProductGroupCustomers", "CustomerID=" + lCustomerID.ToString() + " AND ProductGroup=" + sPriceGroup.gs2Sql(), 0, PublicEnums.wfEnumDataSources.DB);
+            string sPriceGroup = DataMethods.gsGetDBValueCache(oClientInfo, "ProductGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            lPriceList = DataMethods.glGetDBValueCache(oClientInfo, "PricelistID", "tdProductGroupCustomers", "CustomerID=" + lCustomerID.ToString() + " AND ProductGroup=" + sPriceGroup.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if ((lPriceList != 0) &&
                 (gbValid(oClientInfo, lPriceList, dtDate, true) == false))
                lPriceList = 0;
@@ -404,7 +404,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
          if (lPriceList == 0)
             {
-            lPriceList = DataMethods.glGetDBValueCache(oClientInfo, "Pricelist", "tdCustomerDivisionData", "CustomerID=" + lCustomerID.ToString() + " AND DivisionNr=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+            lPriceList = DataMethods.glGetDBValueCache(oClientInfo, "Pricelist", "tdCustomerDivisionData", "CustomerID=" + lCustomerID.ToString() + " AND DivisionNr=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if ((lPriceList != 0) &&
                 (gbValid(oClientInfo, lPriceList, dtDate, true) == false))
                lPriceList = 0;
@@ -412,7 +412,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
          if (lPriceList == 0)
             {
-            lPriceList = DataMethods.glGetDBValueCache(oClientInfo, "PricelistID", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+            lPriceList = DataMethods.glGetDBValueCache(oClientInfo, "PricelistID", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if ((lPriceList != 0) &&
                 (gbValid(oClientInfo, lPriceList, dtDate, true) == false))
                lPriceList = 0;
@@ -426,7 +426,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             // group's general list on each level.
             while (sCustomerGroup.bIsNotNullOrEmpty())
                {
-               lPriceList = DataMethods.glGetDBValue(oClientInfo, "Pricelist", "tdCustomerGroupDivisionData", "CustomerGroup=" + DataTools.gsStr2Sql(sCustomerGroup) + " AND DivisionNr=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+               lPriceList = DataMethods.glGetDBValue(oClientInfo, "Pricelist", "tdCustomerGroupDivisionData", "CustomerGroup=" + DataTools.gsStr2Sql(sCustomerGroup) + " AND DivisionNr=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                // Here the validity check runs even when the list ID is 0. gbValid returns false
                // for 0, so the result stays 0 and the walk continues.
                if (gbValid(oClientInfo, lPriceList, dtDate, true) == false)
@@ -434,13 +434,13 @@ namespace dorrador.BusinessTasks.Sales.Prices
                if (lPriceList != 0)
                   break;
 
-               lPriceList = DataMethods.glGetDBValue(oClientInfo, "PricelistID", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), 0, PublicEnums.wfEnumDataSources.DB);
+               lPriceList = DataMethods.glGetDBValue(oClientInfo, "PricelistID", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (gbValid(oClientInfo, lPriceList, dtDate, true) == false)
                   lPriceList = 0;
                if (lPriceList != 0)
                   break;
 
-               sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.DB);
+               sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                // The group tree string grows by five characters per level. Cutting the last five
                // gives the parent's key; for example, a ten-character key yields a five-character
                // parent key. Anything shorter than ten characters is a top-level group, so the
@@ -450,13 +450,13 @@ namespace dorrador.BusinessTasks.Sales.Prices
                // The parent is found by matching its exact tree key. If no group has that key, the
                // name comes back empty and the loop ends.
                sCustomerGroup = StringFunctions.Left(sCustomerGroup, StringFunctions.Len(sCustomerGroup) - 5);
-               sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + sCustomerGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+               sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + sCustomerGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                }
             }
 
          if (lPriceList == 0)
             {
-            lPriceList = DataMethods.glGetDBValue(oClientInfo, "PricelistID", "tdDivisions", "DivisionID=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+            lPriceList = DataMethods.glGetDBValue(oClientInfo, "PricelistID", "tdDivisions", "DivisionID=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if ((lPriceList != 0) &&
                 (gbValid(oClientInfo, lPriceList, dtDate, true) == false))
                lPriceList = 0;
@@ -515,7 +515,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                // Rows are filtered by Quantity <= amount and sorted descending, so the first row
                // is the highest break the quantity reaches. With breaks 1, 10 and 50 and quantity
                // 25, the break at 10 applies. A quantity below the lowest break finds nothing.
-               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdPriceListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdPriceListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                if (!oRecordset.EOF)
                   {
@@ -533,7 +533,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                          " AND ProductID=" + lProductID.ToString() +
                          " AND Quantity<=" + DataTypeFunctions.Str(cQuantity) +
                          " AND VariantID=0";
-               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdPriceListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdPriceListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (!oRecordset.EOF)
                   {
                   cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
@@ -549,7 +549,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             // keeps the caller's value.
             if (cReturnPrice != 0)
                {
-               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "PriceType,CurrUnit,PriceDecimals,GrossTaxKey", "tdPriceLists", "PriceListID=" + lPriceList.ToString(), "", "", PublicEnums.wfEnumDataSources.DB);
+               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "PriceType,CurrUnit,PriceDecimals,GrossTaxKey", "tdPriceLists", "PriceListID=" + lPriceList.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (!oRecordset.EOF)
                   {
                   lDecimals = (int) oRecordset.get_Fields("PriceDecimals").lValue;
@@ -658,29 +658,29 @@ namespace dorrador.BusinessTasks.Sales.Prices
          // tree, then its manufacturer.
          string sPriceGroupCustomer;
          if (lProjectID != 0)
-            sPriceGroupCustomer = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProjects", "ProjectID=" + lProjectID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+            sPriceGroupCustomer = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProjects", "ProjectID=" + lProjectID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
          else
             sPriceGroupCustomer = "";
 
          string sCustomerGroup;
 
          if (sPriceGroupCustomer.bIsNullOrEmpty())
-            sPriceGroupCustomer = DataMethods.gsGetDBValueCache(oClientInfo, "PriceGroup", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+            sPriceGroupCustomer = DataMethods.gsGetDBValueCache(oClientInfo, "PriceGroup", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
          if (sPriceGroupCustomer.bIsNullOrEmpty())
             {
             sCustomerGroup = gsGetCustomerGroup(oClientInfo, lCustomerID, lDivisionNr);
             while (sCustomerGroup.bIsNotNullOrEmpty())
                {
-               sPriceGroupCustomer = DataMethods.gsGetDBValueCache(oClientInfo, "PriceGroup", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.DB);
+               sPriceGroupCustomer = DataMethods.gsGetDBValueCache(oClientInfo, "PriceGroup", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (sPriceGroupCustomer.bIsNotNullOrEmpty())
                   break;
 
-               sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.DB);
+               sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (StringFunctions.Len(sCustomerGroup) < 10)
                   break;
                sCustomerGroup = StringFunctions.Left(sCustomerGroup, StringFunctions.Len(sCustomerGroup) - 5);
-               sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + sCustomerGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+               sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + sCustomerGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                }
             }
 
@@ -692,31 +692,31 @@ namespace dorrador.BusinessTasks.Sales.Prices
          string sFilter;
          int lManufacturerID;
 
-         sPriceGroupProduct = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+         sPriceGroupProduct = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (sPriceGroupProduct.bIsNullOrEmpty())
             {
-            sPriceGroupName = DataMethods.gsGetDBValue(oClientInfo, "ProductGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+            sPriceGroupName = DataMethods.gsGetDBValue(oClientInfo, "ProductGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (sPriceGroupName.bIsNotNullOrEmpty())
                {
-               sPriceGroupProduct = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProductGroups", "ProductGroupName=" + sPriceGroupName.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+               sPriceGroupProduct = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProductGroups", "ProductGroupName=" + sPriceGroupName.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (sPriceGroupProduct.bIsNotNullOrEmpty())
                   break;
 
                // The product group tree uses the same five-characters-per-level key as the
                // customer group tree.
-               sCustomerGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sPriceGroupName.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+               sCustomerGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sPriceGroupName.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (StringFunctions.Len(sCustomerGroup) < 10)
                   break;
                sCustomerGroup = StringFunctions.Left(sCustomerGroup, StringFunctions.Len(sCustomerGroup) - 5);
-               sPriceGroupName = DataMethods.gsGetDBValueCache(oClientInfo, "ProductGroupName", "tdProductGroups", "ProductGroupTree=" + sCustomerGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+               sPriceGroupName = DataMethods.gsGetDBValueCache(oClientInfo, "ProductGroupName", "tdProductGroups", "ProductGroupTree=" + sCustomerGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                }
             }
 
          if (sPriceGroupProduct.bIsNullOrEmpty())
             {
-            lManufacturerID = DataMethods.glGetDBValue(oClientInfo, "ManufacturerID", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+            lManufacturerID = DataMethods.glGetDBValue(oClientInfo, "ManufacturerID", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lManufacturerID != 0)
-               sPriceGroupProduct = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdManufacturers", "ManufacturerID=" + lManufacturerID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+               sPriceGroupProduct = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdManufacturers", "ManufacturerID=" + lManufacturerID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
          // A matrix price needs both groups. If either is missing, the method returns 0 without
@@ -729,7 +729,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                                                        "PriceGroupName=" + sPriceGroupCustomer.gs2Sql(),
                                                        "",
                                                        "",
-                                                       PublicEnums.wfEnumDataSources.DB);
+                                                       PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRecordset.EOF)
                {
                sCurrUnitMatrix = oRecordset.get_Fields("CurrUnit").sValue;
@@ -742,7 +742,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             sFilter = "PriceGroupCustomer=" + sPriceGroupCustomer.gs2Sql() +
                       " AND PriceGroupProduct=" + sPriceGroupProduct.gs2Sql() +
                       " AND Quantity<=" + DataTypeFunctions.Str(cQuantity);
-            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdPriceMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdPriceMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRecordset.EOF)
                {
                // A NULL price in the matrix means no price. The result is then 0, so the next
@@ -783,7 +783,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
          // The markup is a percentage on the stored valuation price. A markup of 0 disables this
          // method completely.
-         cMarkup = DataMethods.gcGetDBValue(oClientInfo, "PriceMarkup", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+         cMarkup = DataMethods.gcGetDBValue(oClientInfo, "PriceMarkup", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (cMarkup != 0)
             {
             // Markup prices are always rounded to 2 places.
@@ -792,18 +792,18 @@ namespace dorrador.BusinessTasks.Sales.Prices
             // variant only, division only, then the product alone. The first non-zero value wins.
             if (lVariantID > 0 &&
                 lDivisionNr > 0)
-               cReturnPrice = DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", "ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString() + " AND DivisionNr=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+               cReturnPrice = DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", "ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString() + " AND DivisionNr=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if ((cReturnPrice == 0) &&
                 (lVariantID > 0))
-               cReturnPrice = DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", "ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString() + " AND DivisionNr=0", 0, PublicEnums.wfEnumDataSources.DB);
+               cReturnPrice = DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", "ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString() + " AND DivisionNr=0", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if ((cReturnPrice == 0) &&
                 (lDivisionNr > 0))
-               cReturnPrice = DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", "ProductID=" + lProductID.ToString() + " AND VariantID=0 AND DivisionNr=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+               cReturnPrice = DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", "ProductID=" + lProductID.ToString() + " AND VariantID=0 AND DivisionNr=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (cReturnPrice == 0)
-               cReturnPrice = DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", "ProductID=" + lProductID.ToString() + " AND VariantID=0 AND DivisionNr=0", 0, PublicEnums.wfEnumDataSources.DB);
+               cReturnPrice = DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", "ProductID=" + lProductID.ToString() + " AND VariantID=0 AND DivisionNr=0", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // For example, a valuation of 80 with markup 25 gives 80 * 125 / 100 = 100.
             cReturnPrice = cReturnPrice * (100 + cMarkup) / 100;
@@ -842,7 +842,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
          // Currency, net/gross and tax key are derived from the customer master on the booking
          // date. Without a customer record the price is 0.
-         Recordset oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "CurrencyUnit,PriceType,TaxEUCountry,Taxation", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), "", "", PublicEnums.wfEnumDataSources.DB);
+         Recordset oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "CurrencyUnit,PriceType,TaxEUCountry,Taxation", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (oRecordset.EOF)
             return 0;
 
@@ -851,7 +851,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          lTaxKey = Sys.Main.Tax.glGetTaxKey(oClientInfo, lTaxGroup, oRecordset["TaxEUCountry"].sValue, oClientInfo.oClientProperties.dtBookingDate);
          // With no unit given, the product's sales unit is used for the break lookup.
          if (sUnit.bIsNullOrEmpty())
-            sUnit = DataMethods.gsGetDBValue(oClientInfo, "SalesUnit", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+            sUnit = DataMethods.gsGetDBValue(oClientInfo, "SalesUnit", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
          lDecimals = 2;
          return gcGetProductPrice(oClientInfo, lCustomerID, lProductID, cQuantity, oRecordset["CurrencyUnit"].sValue, (bool) oRecordset["PriceType"].bValue,
@@ -1050,7 +1050,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                             DataTypeFunctions.Str(cQuantity) +
                             " AND VariantID=" +
                             lVariantID.ToString();
-                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdPriceListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdPriceListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                   if (!oRecordset.EOF)
                      cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
@@ -1066,7 +1066,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                             " AND Quantity<=" +
                             DataTypeFunctions.Str(cQuantity) +
                             " AND VariantID=0";
-                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdPriceListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdPriceListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (!oRecordset.EOF)
                      cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
 
@@ -1076,7 +1076,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
                if (cReturnPrice != 0)
                   {
-                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "PriceType,CurrUnit,PriceDecimals", "tdPriceLists", "PriceListID=" + lPriceList.ToString(), "", "", PublicEnums.wfEnumDataSources.DB);
+                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "PriceType,CurrUnit,PriceDecimals", "tdPriceLists", "PriceListID=" + lPriceList.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (!oRecordset.EOF)
                      {
                      lDecimals = (int) oRecordset.get_Fields("PriceDecimals").lValue;
@@ -1168,7 +1168,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                   (
                      oClientInfo, "Quantity", "tdProductCustomerPrices",
                      "CustomerID=" + lCustomerID.ToString() + " AND ProductID = " + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString()
-                     , "", "", PublicEnums.wfEnumDataSources.DB
+                     , "", "", PublicEnums.wfEnumDataSources.wfDataSourceData
                   );
 
                   // Customer break quantities for the variant are used if any exist. Otherwise the
@@ -1177,14 +1177,14 @@ namespace dorrador.BusinessTasks.Sales.Prices
                      oRecordset = DataMethods.grsGetDBRecordset(
                                        oClientInfo, "Quantity", "tdProductCustomerPrices",
                                        "CustomerID=" + lCustomerID.ToString() + " AND ProductID = " + lProductID.ToString() + " AND VariantID=0"
-                                       , "", "", PublicEnums.wfEnumDataSources.DB
+                                       , "", "", PublicEnums.wfEnumDataSources.wfDataSourceData
                                     );
                   }
                else
                   oRecordset = DataMethods.grsGetDBRecordset(
                                     oClientInfo, "Quantity", "tdProductCustomerPrices",
                                     "CustomerID=" + lCustomerID.ToString() + " AND ProductID = " + lProductID.ToString() + " AND VariantID=0"
-                                    , "", "", PublicEnums.wfEnumDataSources.DB
+                                    , "", "", PublicEnums.wfEnumDataSources.wfDataSourceData
                                  );
 
                bool bPriceFound;
@@ -1195,7 +1195,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                   {
                   // Alle Staffelmengen
 
-                  int lPriceList = DataMethods.glGetDBValue(oClientInfo, "PriceListID", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+                  int lPriceList = DataMethods.glGetDBValue(oClientInfo, "PriceListID", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                   // Wenn das die Tochter ist, muß es für den Main genauso nachgesehen werden
                   // und sobald was gefunden wird, wird die Suche abgebrochen
@@ -1204,17 +1204,17 @@ namespace dorrador.BusinessTasks.Sales.Prices
                      string sCustomerGroup = gsGetCustomerGroup(oClientInfo, lCustomerID, lDivisionNr);
                      while (sCustomerGroup.bIsNotNullOrEmpty())
                         {
-                        lPriceList = DataMethods.glGetDBValue(oClientInfo, "PricelistID", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), 0, PublicEnums.wfEnumDataSources.DB);
+                        lPriceList = DataMethods.glGetDBValue(oClientInfo, "PricelistID", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (gbValid(oClientInfo, lPriceList, dtDate, true) == false)
                            lPriceList = 0;
                         if (lPriceList != 0)
                            break;
 
-                        sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.DB);
+                        sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (StringFunctions.Len(sCustomerGroup) < 10)
                            break;
                         sCustomerGroup = StringFunctions.Left(sCustomerGroup, StringFunctions.Len(sCustomerGroup) - 5);
-                        sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + sCustomerGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+                        sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + sCustomerGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         }
                      }
 
@@ -1223,17 +1223,17 @@ namespace dorrador.BusinessTasks.Sales.Prices
                   if (lVariantID != 0)
                      {
                      sFilter = "PriceListID=" + lEffectivePriceList.ToString() + " AND ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString();
-                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdPriceListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.DB);
+                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdPriceListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                      if (oRecordset.EOF)
                         {
                         sFilter = "PriceListID=" + lEffectivePriceList.ToString() + " AND ProductID=" + lProductID.ToString() + " AND VariantID=0";
-                        oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdPriceListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.DB);
+                        oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdPriceListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         }
                      }
                   else
                      {
                      sFilter = "PriceListID=" + lEffectivePriceList.ToString() + " AND ProductID=" + lProductID.ToString() + " AND VariantID=0";
-                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdPriceListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.DB);
+                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdPriceListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                      }
 
                   bPriceFound = false;
@@ -1264,40 +1264,40 @@ namespace dorrador.BusinessTasks.Sales.Prices
                    (
                       oClientInfo, "Quantity", "tdProductCustomerDiscounts",
                       "CustomerID=" + lCustomerID.ToString() + " AND ProductID = " + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString()
-                      , "", "", PublicEnums.wfEnumDataSources.DB
+                      , "", "", PublicEnums.wfEnumDataSources.wfDataSourceData
                    );
 
                   if (oRecordset.EOF)
                      oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdProductCustomerDiscounts",
                                                                 "CustomerID=" + lCustomerID.ToString() + " AND ProductID = " + lProductID.ToString() + " AND VariantID=0"
-                                                                , "", "", PublicEnums.wfEnumDataSources.DB);
+                                                                , "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   }
                else
                   oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdProductCustomerDiscounts",
                                                              "CustomerID=" + lCustomerID.ToString() + " AND ProductID = " + lProductID.ToString() + " AND VariantID=0"
-                                                             , "", "", PublicEnums.wfEnumDataSources.DB);
+                                                             , "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                // Discount list quantities are added only when neither customer prices nor customer
                // discounts exist. Customer discount breaks, if present, are always added.
                if ((oRecordset.EOF) && (!bPriceFound))
                   {
-                  lNextDiscountList = DataMethods.glGetDBValueCache(oClientInfo, "DiscountListID", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+                  lNextDiscountList = DataMethods.glGetDBValueCache(oClientInfo, "DiscountListID", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                   lDiscountList = glGetDiscountList(oClientInfo, lNextDiscountList, dtDate, lProductID);
                   if (lVariantID != 0)
                      {
                      sFilter = "DiscountListID=" + lDiscountList.ToString() + " AND ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString();
-                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdDiscountListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.DB);
+                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdDiscountListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                      if (oRecordset.EOF)
                         {
                         sFilter = "DiscountListID=" + lDiscountList.ToString() + " AND ProductID=" + lProductID.ToString() + " AND VariantID=0";
-                        oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdDiscountListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.DB);
+                        oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdDiscountListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         }
                      }
                   else
                      {
                      sFilter = "DiscountListID=" + lDiscountList.ToString() + " AND ProductID=" + lProductID.ToString() + " AND VariantID=0";
-                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdDiscountListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.DB);
+                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdDiscountListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                      }
                   }
 
@@ -1348,17 +1348,17 @@ namespace dorrador.BusinessTasks.Sales.Prices
                if (lVariantID != 0)
                   {
                   sFilter = "PriceListID=" + lPriceList.ToString() + " AND ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString();
-                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdPriceListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.DB);
+                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdPriceListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (oRecordset.EOF)
                      {
                      sFilter = "PriceListID=" + lPriceList.ToString() + " AND ProductID=" + lProductID.ToString() + " AND VariantID=0";
-                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdPriceListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.DB);
+                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdPriceListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                      }
                   }
                else
                   {
                   sFilter = "PriceListID=" + lPriceList.ToString() + " AND ProductID=" + lProductID.ToString() + " AND VariantID=0";
-                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdPriceListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.DB);
+                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity", "tdPriceListProducts", sFilter, "", "Quantity", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   }
 
                while (!oRecordset.EOF)
@@ -1460,7 +1460,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                bExternal = false;
 
             // Products not flagged GetsDiscount never get a discount, and no hook runs.
-            if (!DataMethods.gbGetDBValue(oClientInfo, "GetsDiscount", "tdProducts", "ProductID=" + lProductID.ToString(), false, PublicEnums.wfEnumDataSources.DB))
+            if (!DataMethods.gbGetDBValue(oClientInfo, "GetsDiscount", "tdProducts", "ProductID=" + lProductID.ToString(), false, PublicEnums.wfEnumDataSources.wfDataSourceData))
                return 0;
 
             bReplaceDiscounts = false;
@@ -1474,7 +1474,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                lPriceList = oClientInfo.oSessionCache.glGetValue("SalesPrices", "ProductPrice", "PriceList", 0);
                if (lPriceList != 0)
                   {
-                  if (DataTypeFunctions.gbCBool(DataMethods.glGetDBValueCache(oClientInfo, "NoDiscounts", "tdPriceLists", "PriceListID=" + lPriceList.ToString(), 0, PublicEnums.wfEnumDataSources.DB)))
+                  if (DataTypeFunctions.gbCBool(DataMethods.glGetDBValueCache(oClientInfo, "NoDiscounts", "tdPriceLists", "PriceListID=" + lPriceList.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)))
                      return 0;
                   }
                }
@@ -1523,7 +1523,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                cDiscount = 0;
                bool bPeriodValid = true;
                // Den Gültigkeitszeitraum des Projektes ermitteln
-               oRecordset = DataMethods.grsGetDBRecordsetCache(oClientInfo, "PricesValidFrom,PricesValidTo", "tdProjects", "ProjectID=" + lProjectID.ToString(), "", "", PublicEnums.wfEnumDataSources.DB);
+               oRecordset = DataMethods.grsGetDBRecordsetCache(oClientInfo, "PricesValidFrom,PricesValidTo", "tdProjects", "ProjectID=" + lProjectID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (!oRecordset.EOF)
                   {
                   // Project discounts follow the same validity dates as project prices. If the
@@ -1544,7 +1544,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                      sFilter = "ProjectID=" + lProjectID.ToString() +
                                " AND ProductID=" + lProductID.ToString() +
                                " AND Quantity<=" + DataTypeFunctions.Str(cQuantity) + " AND VariantID=" + lVariantID.ToString();
-                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductProjectDiscounts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductProjectDiscounts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                      if (!oRecordset.EOF)
                         cDiscount = (decimal) oRecordset.get_Fields("Discount").cValue;
 
@@ -1561,7 +1561,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                             " AND ProductID=" + lProductID.ToString();
                   sFilter = sFilter +
                             " AND Quantity<=" + DataTypeFunctions.Str(cQuantity) + " AND VariantID=0";
-                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductProjectDiscounts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductProjectDiscounts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (!oRecordset.EOF)
                      {
                      oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "Type", "ProjectDiscount");
@@ -1578,7 +1578,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             decimal cCustomerQuantity = cQuantity;
             // Customer discount breaks are kept in the customer's unit, so the quantity is
             // converted like it is for customer prices.
-            string sCustomerUnit = DataMethods.gsGetDBValue(oClientInfo, "CustomerUnit", "tdProductCustomers", "CustomerID=" + lCustomerID.ToString() + " AND ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+            string sCustomerUnit = DataMethods.gsGetDBValue(oClientInfo, "CustomerUnit", "tdProductCustomers", "CustomerID=" + lCustomerID.ToString() + " AND ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (sCustomerUnit.bIsNotNullOrEmpty())
                {
                bool bCustomerDirection = false;
@@ -1597,7 +1597,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                          " AND ProductID=" + lProductID.ToString();
                sFilter = sFilter +
                          " AND Quantity<=" + DataTypeFunctions.Str(cCustomerQuantity) + " AND VariantID=" + lVariantID.ToString();
-               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductCustomerDiscounts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductCustomerDiscounts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (!oRecordset.EOF)
                   cDiscount = (decimal) oRecordset.get_Fields("Discount").cValue;
 
@@ -1614,7 +1614,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                       " AND ProductID=" + lProductID.ToString();
             sFilter = sFilter +
                       " AND Quantity<=" + DataTypeFunctions.Str(cCustomerQuantity) + " AND VariantID=0";
-            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductCustomerDiscounts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductCustomerDiscounts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRecordset.EOF)
                {
                oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "Type", "CustomerProductDiscount");
@@ -1645,10 +1645,10 @@ namespace dorrador.BusinessTasks.Sales.Prices
                   }
                }
 
-            sPriceGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+            sPriceGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             sFilter = "CustomerID=" + lCustomerID.ToString() +
                       " AND ProductGroup=" + sPriceGroup.gs2Sql();
-            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductGroupCustomers", sFilter, "", "", PublicEnums.wfEnumDataSources.DB);
+            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductGroupCustomers", sFilter, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRecordset.EOF)
                {
                // An empty discount in the customer product group row means it is not set.
@@ -1664,7 +1664,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                }
 
             sFilter = "CustomerID=" + lCustomerID.ToString();
-            cDiscount = DataMethods.gcGetDBValueCache(oClientInfo, "Discount", "tdCustomers", sFilter, (decimal) 0, PublicEnums.wfEnumDataSources.DB);
+            cDiscount = DataMethods.gcGetDBValueCache(oClientInfo, "Discount", "tdCustomers", sFilter, (decimal) 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // A customer discount of 0 counts as none.
             if (cDiscount != 0)
                {
@@ -1675,7 +1675,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             // Ermittlung der Rabattliste
             if (lProjectID != 0)
                {
-               lDiscountListID = DataMethods.glGetDBValueCache(oClientInfo, "DiscountList", "tdProjects", "ProjectID=" + lProjectID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+               lDiscountListID = DataMethods.glGetDBValueCache(oClientInfo, "DiscountList", "tdProjects", "ProjectID=" + lProjectID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                // Discount list lookup order is project, customer, customer group tree, then
                // division. Each candidate must be active and valid on the date.
                if (!gbValid(oClientInfo, lDiscountListID, dtDate, false))
@@ -1684,7 +1684,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
             if (lDiscountListID == 0)
                {
-               lDiscountListID = DataMethods.glGetDBValueCache(oClientInfo, "DiscountListID", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+               lDiscountListID = DataMethods.glGetDBValueCache(oClientInfo, "DiscountListID", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (!gbValid(oClientInfo, lDiscountListID, dtDate, false))
                   lDiscountListID = 0;
                }
@@ -1694,24 +1694,24 @@ namespace dorrador.BusinessTasks.Sales.Prices
                sCustomerGroup = gsGetCustomerGroup(oClientInfo, lCustomerID, lDivisionNr);
                while (sCustomerGroup.bIsNotNullOrEmpty())
                   {
-                  lDiscountListID = DataMethods.glGetDBValueCache(oClientInfo, "discountlistID", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), 0, PublicEnums.wfEnumDataSources.DB);
+                  lDiscountListID = DataMethods.glGetDBValueCache(oClientInfo, "discountlistID", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (gbValid(oClientInfo, lDiscountListID, dtDate, false) == false)
                      lDiscountListID = 0;
                   if (lDiscountListID != 0)
                      break;
 
-                  sMatrixFilter = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.DB);
+                  sMatrixFilter = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (StringFunctions.Len(sMatrixFilter) < 10)
                      break;
                   sMatrixFilter = StringFunctions.Left(sMatrixFilter, StringFunctions.Len(sMatrixFilter) - 5);
-                  sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + sMatrixFilter.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+                  sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + sMatrixFilter.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   }
                }
 
             if (lDiscountListID == 0)
                {
                // Die Rabattliste des Mandanten
-               lDiscountListID = DataMethods.glGetDBValueCache(oClientInfo, "DiscountlistID", "tdDivisions", "DivisionID=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+               lDiscountListID = DataMethods.glGetDBValueCache(oClientInfo, "DiscountlistID", "tdDivisions", "DivisionID=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (!gbValid(oClientInfo, lDiscountListID, dtDate, false))
                   lDiscountListID = 0;
                }
@@ -1725,7 +1725,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                             " AND ProductID=" + lProductID.ToString() +
                             " AND Quantity<=" + DataTypeFunctions.Str(cQuantity) +
                             " AND VariantID=" + lVariantID.ToString();
-                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (!oRecordset.EOF)
                      {
                      cDiscount = (decimal) oRecordset.get_Fields("Discount").cValue;
@@ -1735,7 +1735,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                      // list's ExternalDiscount flag.
                      if ((nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultNo) ||
                          (nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultYes))
-                        bExternal = DataMethods.glGetDBValue(oClientInfo, "ExternalDiscount", "tdDiscountLists", "DiscountListID=" + lDiscountListID.ToString(), 0, PublicEnums.wfEnumDataSources.DB) != 0;
+                        bExternal = DataMethods.glGetDBValue(oClientInfo, "ExternalDiscount", "tdDiscountLists", "DiscountListID=" + lDiscountListID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
                      return gcGetCustomerAddDiscount(oClientInfo, lCustomerID, cDiscount);
                      }
                   else
@@ -1749,7 +1749,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                          " AND ProductID=" + lProductID.ToString() +
                          " AND Quantity<=" + DataTypeFunctions.Str(cQuantity) +
                          " AND VariantID=0";
-               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (!oRecordset.EOF)
                   {
                   cDiscount = (decimal) oRecordset.get_Fields("Discount").cValue;
@@ -1759,7 +1759,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                   oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "DiscountList", lDiscountListID);
                   if ((nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultNo) ||
                       (nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultYes))
-                     bExternal = DataMethods.glGetDBValue(oClientInfo, "ExternalDiscount", "tdDiscountLists", "DiscountListID=" + lDiscountListID.ToString(), 0, PublicEnums.wfEnumDataSources.DB) != 0;
+                     bExternal = DataMethods.glGetDBValue(oClientInfo, "ExternalDiscount", "tdDiscountLists", "DiscountListID=" + lDiscountListID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
                   return gcGetCustomerAddDiscount(oClientInfo, lCustomerID, cDiscount);
                   }
                else
@@ -1774,51 +1774,51 @@ namespace dorrador.BusinessTasks.Sales.Prices
             // The matrix uses the same group search as the matrix price. For the customer side,
             // the project overrides the customer, which overrides the group tree.
             if (lProjectID != 0)
-               sPriceGroupCustomer = DataMethods.gsGetDBValueCache(oClientInfo, "PriceGroup", "tdProjects", "ProjectID=" + lProjectID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+               sPriceGroupCustomer = DataMethods.gsGetDBValueCache(oClientInfo, "PriceGroup", "tdProjects", "ProjectID=" + lProjectID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (sPriceGroupCustomer.bIsNullOrEmpty())
-               sPriceGroupCustomer = DataMethods.gsGetDBValueCache(oClientInfo, "PriceGroup", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+               sPriceGroupCustomer = DataMethods.gsGetDBValueCache(oClientInfo, "PriceGroup", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (sPriceGroupCustomer.bIsNullOrEmpty())
                {
                sCustomerGroup = gsGetCustomerGroup(oClientInfo, lCustomerID, lDivisionNr);
                while (sCustomerGroup.bIsNotNullOrEmpty())
                   {
-                  sPriceGroupCustomer = DataMethods.gsGetDBValueCache(oClientInfo, "PriceGroup", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.DB);
+                  sPriceGroupCustomer = DataMethods.gsGetDBValueCache(oClientInfo, "PriceGroup", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (sPriceGroupCustomer.bIsNotNullOrEmpty())
                      break;
 
-                  sMatrixFilter = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.DB);
+                  sMatrixFilter = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (StringFunctions.Len(sMatrixFilter) < 10)
                      break;
                   sMatrixFilter = StringFunctions.Left(sMatrixFilter, StringFunctions.Len(sMatrixFilter) - 5);
-                  sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + sMatrixFilter.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+                  sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + sMatrixFilter.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   }
                }
 
-            sPriceGroup = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+            sPriceGroup = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (sPriceGroup.bIsNullOrEmpty())
                {
-               sPriceGroupName = DataMethods.gsGetDBValue(oClientInfo, "ProductGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+               sPriceGroupName = DataMethods.gsGetDBValue(oClientInfo, "ProductGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                while (sPriceGroupName.bIsNotNullOrEmpty())
                   {
-                  sPriceGroup = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProductGroups", "ProductGroupName=" + sPriceGroupName.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+                  sPriceGroup = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProductGroups", "ProductGroupName=" + sPriceGroupName.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (sPriceGroup.bIsNotNullOrEmpty()) break;
 
-                  sCustomerGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sPriceGroupName.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+                  sCustomerGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sPriceGroupName.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (StringFunctions.Len(sCustomerGroup) < 10)
                      break;
                   sCustomerGroup = StringFunctions.Left(sCustomerGroup, StringFunctions.Len(sCustomerGroup) - 5);
-                  sPriceGroupName = DataMethods.gsGetDBValueCache(oClientInfo, "ProductGroupName", "tdProductGroups", "ProductGroupTree=" + sCustomerGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+                  sPriceGroupName = DataMethods.gsGetDBValueCache(oClientInfo, "ProductGroupName", "tdProductGroups", "ProductGroupTree=" + sCustomerGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   }
                }
 
             if (sPriceGroup.bIsNullOrEmpty())
                {
                // Die Artikelgruppe des Herstellers
-               lManufacturerID = DataMethods.glGetDBValue(oClientInfo, "ManufacturerID", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+               lManufacturerID = DataMethods.glGetDBValue(oClientInfo, "ManufacturerID", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (lManufacturerID != 0)
-                  sPriceGroup = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdManufacturers", "ManufacturerID=" + lManufacturerID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+                  sPriceGroup = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdManufacturers", "ManufacturerID=" + lManufacturerID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                }
 
             lMainMatrixID = 0;
@@ -1833,7 +1833,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                   {
                   if ((nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultNo) ||
                       (nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultYes))
-                     bExternal = DataMethods.glGetDBValue(oClientInfo, "ExternalDiscount", "tdPriceGroupsCustomers", "PriceGroupName=" + sPriceGroupCustomer.gs2Sql(), -1, PublicEnums.wfEnumDataSources.DB) != 0;
+                     bExternal = DataMethods.glGetDBValue(oClientInfo, "ExternalDiscount", "tdPriceGroupsCustomers", "PriceGroupName=" + sPriceGroupCustomer.gs2Sql(), -1, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
                   }
 
                sFilter = "PriceGroupCustomer=" + sPriceGroupCustomer.gs2Sql() +
@@ -1842,7 +1842,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
                string sSavePriceGroupCustomer = sPriceGroupCustomer;
                string sSavePriceGroupProduct = sPriceGroup;
-               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                // Matrix rows are tried from specific to general: both groups, then the customer
                // group with any product ('*'), then any customer ('*') with the product group. The
                // session stores which pair matched.
@@ -1855,7 +1855,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
                   sSavePriceGroupCustomer = sPriceGroupCustomer;
                   sSavePriceGroupProduct = "*";
-                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (oRecordset.EOF)
                      {
                      oRecordset.Close();
@@ -1865,7 +1865,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
                      sSavePriceGroupCustomer = "*";
                      sSavePriceGroupProduct = sPriceGroup;
-                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+                     oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                      }
                   }
 
@@ -1911,7 +1911,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
          // The extra discount comes from the cached customer record. Changes to it may show up
          // only after the cache refreshes.
-         cAddDiscount = DataMethods.gcGetDBValueCache(oClientInfo, "AddDiscount", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), System.Convert.ToDecimal(0), PublicEnums.wfEnumDataSources.DB);
+         cAddDiscount = DataMethods.gcGetDBValueCache(oClientInfo, "AddDiscount", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), System.Convert.ToDecimal(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
          // If the customer has no extra discount, the incoming discount is returned unchanged.
          // This includes a discount of 0.
          if (cAddDiscount == 0)
@@ -1962,7 +1962,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             int lPriceList = oClientInfo.oSessionCache.glGetValue("SalesPrices", "ProductPrice", "PriceList", 0);
             if (lPriceList != 0)
                {
-               if (DataMethods.gbGetDBValue(oClientInfo, "NoDiscounts", "tdPriceLists", "PriceListID=" + lPriceList.ToString(), false, PublicEnums.wfEnumDataSources.DB))
+               if (DataMethods.gbGetDBValue(oClientInfo, "NoDiscounts", "tdPriceLists", "PriceListID=" + lPriceList.ToString(), false, PublicEnums.wfEnumDataSources.wfDataSourceData))
                   return 0;
                }
             }
@@ -1989,13 +1989,13 @@ namespace dorrador.BusinessTasks.Sales.Prices
                 DataTypeFunctions.Str(cQuantity) + " AND VariantID=" +
                 lVariantID.ToString();
 
-            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountListProducts", sFilter, "",  "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountListProducts", sFilter, "",  "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRecordset.EOF)
                {
                cDiscount = (decimal) oRecordset.get_Fields("Discount").cValue;
                if ((nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultNo) ||
                    (nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultYes))
-                  bExternal = DataMethods.glGetDBValue(oClientInfo, "ExternalDiscount", "tdDiscountLists", "DiscountListID=" + lDiscountList.ToString(), 0, PublicEnums.wfEnumDataSources.DB) != 0;
+                  bExternal = DataMethods.glGetDBValue(oClientInfo, "ExternalDiscount", "tdDiscountLists", "DiscountListID=" + lDiscountList.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
                // A variant hit returns without writing the session cache, unlike the hit without a
                // variant below.
                return cDiscount;
@@ -2007,14 +2007,14 @@ namespace dorrador.BusinessTasks.Sales.Prices
                    " AND Quantity<=" +
                    DataTypeFunctions.Str(cQuantity) +
                    " AND VariantID=0";
-         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountListProducts", sFilter, "",  "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountListProducts", sFilter, "",  "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (!oRecordset.EOF)
             {
             cDiscount = (decimal) oRecordset.get_Fields("Discount").cValue;
             oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "Type", "DiscountList");
             oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "DiscountList", lDiscountList);
             if ((nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultNo) || (nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultYes))
-               bExternal = DataMethods.glGetDBValue(oClientInfo, "ExternalDiscount", "tdDiscountLists", "DiscountListID=" + lDiscountList.ToString(), 0, PublicEnums.wfEnumDataSources.DB) != 0;
+               bExternal = DataMethods.glGetDBValue(oClientInfo, "ExternalDiscount", "tdDiscountLists", "DiscountListID=" + lDiscountList.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
             return cDiscount;
             }
 
@@ -2055,7 +2055,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             int lPriceList = oClientInfo.oSessionCache.glGetValue("SalesPrices", "ProductPrice", "PriceList", (int)0);
             if (lPriceList != 0)
                {
-               if (DataMethods.gbGetDBValue(oClientInfo, "NoDiscounts", "tdPriceLists", "PriceListID=" + lPriceList.ToString(), System.Convert.ToBoolean(0), PublicEnums.wfEnumDataSources.DB))
+               if (DataMethods.gbGetDBValue(oClientInfo, "NoDiscounts", "tdPriceLists", "PriceListID=" + lPriceList.ToString(), System.Convert.ToBoolean(0), PublicEnums.wfEnumDataSources.wfDataSourceData))
                   return 0;
                }
             }
@@ -2076,30 +2076,30 @@ namespace dorrador.BusinessTasks.Sales.Prices
          string sPriceGroupCustomer = sPriceGroup;
          string sPriceGroupProduct = "";
          int lMainMatrixID = 0;
-         sPriceGroupProduct = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+         sPriceGroupProduct = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (sPriceGroupProduct.bIsNullOrEmpty())
             {
-            string sPriceGroupName = DataMethods.gsGetDBValue(oClientInfo, "ProductGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+            string sPriceGroupName = DataMethods.gsGetDBValue(oClientInfo, "ProductGroup", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (sPriceGroupName.bIsNotNullOrEmpty())
                {
-               sPriceGroupProduct = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProductGroups", "ProductGroupName=" + sPriceGroupName.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+               sPriceGroupProduct = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdProductGroups", "ProductGroupName=" + sPriceGroupName.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (sPriceGroupProduct.bIsNotNullOrEmpty())
                   break;
 
-               string sCustomerGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sPriceGroupName.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+               string sCustomerGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sPriceGroupName.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (StringFunctions.Len(sCustomerGroup) < 10)
                   break;
                sCustomerGroup = StringFunctions.Left(sCustomerGroup, StringFunctions.Len(sCustomerGroup) - 5);
-               sPriceGroupName = DataMethods.gsGetDBValueCache(oClientInfo, "ProductGroupName", "tdProductGroups", "ProductGroupTree=" + sCustomerGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.DB);
+               sPriceGroupName = DataMethods.gsGetDBValueCache(oClientInfo, "ProductGroupName", "tdProductGroups", "ProductGroupTree=" + sCustomerGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                }
             }
 
          if (sPriceGroupProduct.bIsNullOrEmpty())
             {
             // Die Artikelgruppe des Herstellers
-            int lManufacturerID = DataMethods.glGetDBValue(oClientInfo, "ManufacturerID", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+            int lManufacturerID = DataMethods.glGetDBValue(oClientInfo, "ManufacturerID", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lManufacturerID != (int)0)
-               sPriceGroupProduct = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdManufacturers", "ManufacturerID=" + lManufacturerID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+               sPriceGroupProduct = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdManufacturers", "ManufacturerID=" + lManufacturerID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
          if (sPriceGroupProduct.bIsNotNullOrEmpty() || sPriceGroupCustomer.bIsNotNullOrEmpty())
@@ -2111,7 +2111,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                {
                if ((nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultNo) ||
                    (nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultYes))
-                  bExternal = DataMethods.glGetDBValue(oClientInfo, "ExternalDiscount", "tdPriceGroupsCustomers", "PriceGroupName=" + sPriceGroupCustomer.gs2Sql(), -1, PublicEnums.wfEnumDataSources.DB) != 0;
+                  bExternal = DataMethods.glGetDBValue(oClientInfo, "ExternalDiscount", "tdPriceGroupsCustomers", "PriceGroupName=" + sPriceGroupCustomer.gs2Sql(), -1, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
                }
 
             string sFilter = "PriceGroupCustomer=" + sPriceGroupCustomer.gs2Sql() +
@@ -2120,7 +2120,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
             string sSavePriceGroupCustomer = sPriceGroupCustomer;
             string sSavePriceGroupProduct = sPriceGroupProduct;
-            Recordset oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+            Recordset oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (oRecordset.EOF)
                {
                oRecordset.Close();
@@ -2130,7 +2130,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
                sSavePriceGroupCustomer = sPriceGroupCustomer;
                sSavePriceGroupProduct = "*";
-               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+               oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (oRecordset.EOF)
                   {
                   oRecordset.Close();
@@ -2140,7 +2140,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
                   sSavePriceGroupCustomer = "*";
                   sSavePriceGroupProduct = sPriceGroupProduct;
-                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.DB);
+                  oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountMatrix", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   }
 
                }
@@ -2306,8 +2306,8 @@ namespace dorrador.BusinessTasks.Sales.Prices
          if (Sys.Tools.DataTypeFunctions.gbCBool(DataMethods.gsGetDBValueCache(oClientInfo, "InActive", sTable, sHauptschlüssel + "=" + lListID.ToString(), "")))
             return false;
 
-         DateTime dtValidFrom = DataMethods.gdtGetDBValue(oClientInfo, "ValidFrom", sTable, sHauptschlüssel + "=" + lListID.ToString(), new DateTime(0), PublicEnums.wfEnumDataSources.DB);
-         DateTime dtValidTo = DataMethods.gdtGetDBValue(oClientInfo, "ValidTo", sTable, sHauptschlüssel + "=" + lListID.ToString(), new DateTime(0), PublicEnums.wfEnumDataSources.DB);
+         DateTime dtValidFrom = DataMethods.gdtGetDBValue(oClientInfo, "ValidFrom", sTable, sHauptschlüssel + "=" + lListID.ToString(), new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
+         DateTime dtValidTo = DataMethods.gdtGetDBValue(oClientInfo, "ValidTo", sTable, sHauptschlüssel + "=" + lListID.ToString(), new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
          // An unset date leaves that side of the range open. Both bounds include the date itself.
          if (DataTypeFunctions.gbDate(dtValidFrom))
             {
@@ -2344,7 +2344,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          cConversion = 1;
          bDirection = true;
 
-         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "BaseUnit,SalesUnit,SalesPriceUnit", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.DB);
+         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "BaseUnit,SalesUnit,SalesPriceUnit", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (oRecordset.EOF)
             return false;
          sBaseUnit = (string) oRecordset.get_Fields("BaseUnit").sValue;
@@ -2411,7 +2411,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             if (lActionListID == 0)
                {
                // Kommt der Besuch von Aktion
-               lActionListID = DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oClientInfo, "ActionPriceList", "tdPriceLists", "PriceListID=" + lStartListID.ToString(), "0", PublicEnums.wfEnumDataSources.DB));
+               lActionListID = DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oClientInfo, "ActionPriceList", "tdPriceLists", "PriceListID=" + lStartListID.ToString(), "0", PublicEnums.wfEnumDataSources.wfDataSourceData));
                if (gbValid(oClientInfo, lActionListID, dtDate, true) == false)
                   lActionListID = 0;
                }
@@ -2437,7 +2437,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          else
             {
             // Den Artikel in der Basispreisliste suchen
-            lBaseListID = DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oClientInfo, "BasePriceList", "tdPriceLists", "PriceListID=" + lStartListID.ToString(), "0", PublicEnums.wfEnumDataSources.DB));
+            lBaseListID = DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oClientInfo, "BasePriceList", "tdPriceLists", "PriceListID=" + lStartListID.ToString(), "0", PublicEnums.wfEnumDataSources.wfDataSourceData));
             if (gbValid(oClientInfo, lBaseListID, dtDate, true) == false)
                lBaseListID = 0;
             // The base list is skipped if it points to itself or back to the list first requested.
@@ -2470,7 +2470,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          lStartListID = glGetDiscountListReplace(oClientInfo, lStartListID, dtDate);
 
          // Kommt der Besuch von Aktion
-         lActionListID = DataMethods.glGetDBValueCache(oClientInfo, "ActionDiscountList", "tdDiscountLists", "DiscountListID=" + lStartListID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+         lActionListID = DataMethods.glGetDBValueCache(oClientInfo, "ActionDiscountList", "tdDiscountLists", "DiscountListID=" + lStartListID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
          // The discount list's promotion list is used only if it is valid and contains the
          // product.
          if (gbValid(oClientInfo, lActionListID, dtDate, false) == false)
@@ -2493,7 +2493,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          else
             {
             // Den Artikel in der Basispreisliste suchen
-            lBaseListID = DataMethods.glGetDBValueCache(oClientInfo, "BaseDiscountList", "tdDiscountLists", "DiscountListID=" + lStartListID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+            lBaseListID = DataMethods.glGetDBValueCache(oClientInfo, "BaseDiscountList", "tdDiscountLists", "DiscountListID=" + lStartListID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (gbValid(oClientInfo, lBaseListID, dtDate, false) == false)
                lBaseListID = 0;
             if (lBaseListID != 0)
@@ -2538,7 +2538,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             {
             // With no start matrix, the first valid standard matrix, type 0, in StartMatrix order
             // is used.
-            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "MainMatrixID", "tdDiscountMatrixMain", "DiscountMatrixType=0", "",  "StartMatrix,MainMatrixDesc", PublicEnums.wfEnumDataSources.DB);
+            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "MainMatrixID", "tdDiscountMatrixMain", "DiscountMatrixType=0", "",  "StartMatrix,MainMatrixDesc", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oRecordset.EOF)
                {
                if (gbValid(oClientInfo, oRecordset[0].lValue, dtDate, 2))
@@ -2554,7 +2554,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             return 0;
 
          // diesen Pricelist suchen
-         lActionMatrixID = DataMethods.glGetDBValue(oClientInfo, "ActionDiscountMatrix", "tdDiscountMatrixMain", "MainMatrixID=" + lStartMatrixID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+         lActionMatrixID = DataMethods.glGetDBValue(oClientInfo, "ActionDiscountMatrix", "tdDiscountMatrixMain", "MainMatrixID=" + lStartMatrixID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (gbValid(oClientInfo, lActionMatrixID, dtDate, 2) == false)
             lActionMatrixID = 0;
 
@@ -2583,7 +2583,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          else
             {
             // Die Matrix in der Basismatrix suchen
-            lBaseMatrixID = DataMethods.glGetDBValue(oClientInfo, "BaseDiscountMatrix", "tdDiscountMatrixMain", "MainMatrixID=" + lStartMatrixID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+            lBaseMatrixID = DataMethods.glGetDBValue(oClientInfo, "BaseDiscountMatrix", "tdDiscountMatrixMain", "MainMatrixID=" + lStartMatrixID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (gbValid(oClientInfo, lBaseMatrixID, dtDate, 2) == false)
                lBaseMatrixID = 0;
             if (lBaseMatrixID != 0)
@@ -2710,7 +2710,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             return 0;
 
          // dahin auch die Mutter prüfen
-         return DataMethods.glGetDBValue(oClientInfo, "MainVariantID", "tdProductVariants", "ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+         return DataMethods.glGetDBValue(oClientInfo, "MainVariantID", "tdProductVariants", "ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
          }
 
       /// <summary>
@@ -2735,7 +2735,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                           " (DateFrom<=" + DataTools.gsDate2Sql(dtDate) + " AND DateTo IS NULL) OR " +
                           " (DateFrom IS NULL AND DateTo>=" + DataTools.gsDate2Sql(dtDate) + ") ) ";
 
-         lReplacePriceList = DataMethods.glGetDBValue(oClientInfo, "ReplaceListID", "tdPriceListReplace", sFilter, 0, PublicEnums.wfEnumDataSources.DB);
+         lReplacePriceList = DataMethods.glGetDBValue(oClientInfo, "ReplaceListID", "tdPriceListReplace", sFilter, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
          DynamicObject oObject = new DynamicObject();
          oObject.set_Prop("PriceList", lPriceList);
@@ -2783,7 +2783,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                           " (DateFrom<=" + DataTools.gsDate2Sql(dtDate) + " AND DateTo IS NULL) OR " +
                           " (DateFrom IS NULL AND DateTo>=" + DataTools.gsDate2Sql(dtDate) + ") ) ";
 
-         lReplaceDiscountList = DataMethods.glGetDBValue(oClientInfo, "ReplaceListID", "tdDiscountListReplace", sFilter, 0, PublicEnums.wfEnumDataSources.DB);
+         lReplaceDiscountList = DataMethods.glGetDBValue(oClientInfo, "ReplaceListID", "tdDiscountListReplace", sFilter, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
          DynamicObject oObject = new DynamicObject();
          oObject.set_Prop("DiscountList", lDiscountList);
@@ -2832,7 +2832,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                    " (DateFrom IS NULL AND DateTo>=" + DataTools.gsDate2Sql(dtDate) + ") ) ";
          // Promotion lists are checked in DateFrom order. The first valid one that contains the
          // product is followed further, so promotions can chain.
-         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "ActionListID", "tdPriceListActionLists", sFilter, "", "DateFrom", PublicEnums.wfEnumDataSources.DB);
+         oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "ActionListID", "tdPriceListActionLists", sFilter, "", "DateFrom", PublicEnums.wfEnumDataSources.wfDataSourceData);
          while (!oRecordset.EOF)
             {
             // Ist der Artikel in der Aktionsliste
@@ -2874,7 +2874,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          if (oObject.get_sProp("CustomerGroup", "").bIsNotNullOrEmpty())
             return oObject.get_sProp("CustomerGroup", "");
          else
-            return DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroup", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
+            return DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroup", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
          }
 
       /// <summary>
@@ -2887,14 +2887,14 @@ namespace dorrador.BusinessTasks.Sales.Prices
          {
          int nShowDiscounts;
 
-         nShowDiscounts = DataMethods.glGetDBValueCache(oClientInfo, "ShowDiscounts", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.DB);
+         nShowDiscounts = DataMethods.glGetDBValueCache(oClientInfo, "ShowDiscounts", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
          // If the customer has no setting, the customer group's setting is used. If neither is
          // set, DefaultYes applies.
          if (nShowDiscounts == 0)
             {
             // Kundengruppe ermitteln
-            string sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroup", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.DB);
-            nShowDiscounts = DataMethods.glGetDBValueCache(oClientInfo, "ShowDiscounts", "tdCustomerGroups", "CustomerGroupName=" + sCustomerGroup.gs2Sql(), 0, PublicEnums.wfEnumDataSources.DB);
+            string sCustomerGroup = DataMethods.gsGetDBValueCache(oClientInfo, "CustomerGroup", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            nShowDiscounts = DataMethods.glGetDBValueCache(oClientInfo, "ShowDiscounts", "tdCustomerGroups", "CustomerGroupName=" + sCustomerGroup.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
          if (nShowDiscounts == 0)

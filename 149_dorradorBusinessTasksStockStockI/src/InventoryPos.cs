@@ -198,7 +198,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                                                       "   AND IsSerialNumber=-1)",
                                                       "tdProducts inner join tdProducttypes on tdProducts.productType = tdProducttypes.productTypeID",
                                                       "ProductID=" + lProductID.ToString(),
-                                                      "", "", wfEnumDataSources.wfData);
+                                                      "", "", wfEnumDataSources.wfDataSourceData);
 
 
                 //For products elements have to be read additionally. 
@@ -231,7 +231,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
 
             try
             {
-                oRst = grsGetDBRecordset(oClientInfo, "*", "tdInventoryPos", "PosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfData);
+                oRst = grsGetDBRecordset(oClientInfo, "*", "tdInventoryPos", "PosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
                 // Resolves the surrogate PosID to the InventoryID/InventoryPosID pair and
                 // delegates, so both load paths fill the same fields.
                 if (!oRst.EOF)
@@ -263,7 +263,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
             {
                 // InventoryPosID is unique only within one inventory header, so both keys are
                 // needed.
-                oRst = grsGetDBRecordset(oClientInfo, "*", "tdInventoryPos", "InventoryID=" + lInventoryID.ToString() + " AND InventoryPosID=" + lInventoryPosID.ToString(), "", "", wfEnumDataSources.wfData);
+                oRst = grsGetDBRecordset(oClientInfo, "*", "tdInventoryPos", "InventoryID=" + lInventoryID.ToString() + " AND InventoryPosID=" + lInventoryPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
                 if (!oRst.EOF)
                 {
                     mlProductID = oRst.Fields("ProductID").lValue;
@@ -304,7 +304,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                                                       "   AND IsSerialNumber=-1)",
                                                       "tdProducts inner join tdProducttypes on tdProducts.productType = tdProducttypes.productTypeID", 
                                                       "ProductID=" + lProductID.ToString(),
-                                                      "", "", wfEnumDataSources.wfData);
+                                                      "", "", wfEnumDataSources.wfDataSourceData);
 
 
                     //For products elements have to be read additionally. 
@@ -348,7 +348,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     lPosID = glCInt(moInventoryOpen.lAddInventoryPosition(oClientinfo, lInventoryID, lWarehouseID, lProductID));
                     if (lPosID == 0)
                     {
-                        oClientinfo.oErrors.bAdd(4000, gsTranslate(oClientinfo, "Folgender Artikel konnte nicht hinzugefügt werden:" + lProductID.ToString()), "Inventur", wfEnumErrorTypes.wfLogical, 0);
+                        oClientinfo.oErrors.bAdd(4000, gsTranslate(oClientinfo, "Folgender Artikel konnte nicht hinzugefügt werden:" + lProductID.ToString()), "Inventur", wfEnumErrorTypes.wfErrorTypeError, 0);
                         return false;
                     }
                 }
@@ -396,7 +396,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
 
                         if (!mbUpdateVariants(oClientinfo, lPosID, oXMLVariantInfo))
                         {
-                            oClientinfo.oErrors.bAdd(4001, gsTranslate(oClientinfo, "Die Varianteninformationen zu dem folgenden Artikel konnte nicht gespeichert werden :" + lProductID.ToString()), "Inventur", wfEnumErrorTypes.wfLogical, 0);
+                            oClientinfo.oErrors.bAdd(4001, gsTranslate(oClientinfo, "Die Varianteninformationen zu dem folgenden Artikel konnte nicht gespeichert werden :" + lProductID.ToString()), "Inventur", wfEnumErrorTypes.wfErrorTypeError, 0);
                             return false;
                         }
                     }
@@ -476,7 +476,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 Recordset oRst, oRstSerial;
                 VariantInfoPos oVariantPos;
                 // For a new line PosID is 0, so normally no stored variants are added to the XML.
-                oRst = grsGetDBRecordset(oClientInfo, "*", "tdInventoryPosVariant ", "PosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfData);
+                oRst = grsGetDBRecordset(oClientInfo, "*", "tdInventoryPosVariant ", "PosID=" + lPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
                 while (!oRst.EOF)
                 {
                     oVariantPos = new VariantInfoPos();
@@ -486,7 +486,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     oVariantPos.sVariantDesc = gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" + oVariantPos.lVariantID.ToString());
 
                     //read serialnumbers
-                    oRstSerial = grsGetDBRecordset(oClientInfo, "*", "tdInventoryPosSerialNumbers", "PosID=" + lPosID.ToString() + " AND PosVariantID=" + oRst.Fields("PosVariantID").lValue.ToString(), "", "", wfEnumDataSources.wfData);
+                    oRstSerial = grsGetDBRecordset(oClientInfo, "*", "tdInventoryPosSerialNumbers", "PosID=" + lPosID.ToString() + " AND PosVariantID=" + oRst.Fields("PosVariantID").lValue.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
                     while (!oRstSerial.EOF)
                     {
                         oVariantPos.IdentGroups.Add(oRstSerial.Fields("Identgroup").sValue, "");

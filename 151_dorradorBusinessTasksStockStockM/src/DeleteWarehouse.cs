@@ -73,24 +73,24 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             // matching check decides the reported reason.
             sMsg = "";
             // Pruefen, ob Loeschen moeglich ist
-            if (DataMethods.gbDBExists(oClientInfo, "Warehouse", "tdProducts", "Warehouse=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDsLive))
+            if (DataMethods.gbDBExists(oClientInfo, "Warehouse", "tdProducts", "Warehouse=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 sMsg = "Dieses Lager ist im Artikelstamm als Hauptlager eingetragen.";
-            if (DataMethods.gbDBExists(oClientInfo, "MainWarehouse", "tdProductStockInfo", "MainWarehouse=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDsLive))
+            if (DataMethods.gbDBExists(oClientInfo, "MainWarehouse", "tdProductStockInfo", "MainWarehouse=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 sMsg = "Dieses Lager ist im Artikelstamm als Hauptlager hinterlegt.";
-            if (DataMethods.gbDBExists(oClientInfo, "DefaultWarehouse", "tdDivisions", "DefaultWarehouse=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDsLive))
+            if (DataMethods.gbDBExists(oClientInfo, "DefaultWarehouse", "tdDivisions", "DefaultWarehouse=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 sMsg = "Dieses Lager ist als Standardlager bei einer Betriebsstätte hinterlegt.";
-            if (DataMethods.gbDBExists(oClientInfo, "DefaultWarehouse", "tdSuppliers", "DefaultWarehouse=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDsLive))
+            if (DataMethods.gbDBExists(oClientInfo, "DefaultWarehouse", "tdSuppliers", "DefaultWarehouse=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 sMsg = "Dieses Lager ist als Standardlager bei einem Lieferanten hinterlegt.";
-            if (DataMethods.gbDBExists(oClientInfo, "DefaultWarehouse", "tdCustomers", "DefaultWarehouse=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDsLive))
+            if (DataMethods.gbDBExists(oClientInfo, "DefaultWarehouse", "tdCustomers", "DefaultWarehouse=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 sMsg = "Dieses Lager ist als Standardlager bei einem Kunden hinterlegt.";
-            if (DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdStockWarehouses", "WarehouseID=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDsLive))
+            if (DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdStockWarehouses", "WarehouseID=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 sMsg = "Auf diesem Lager ist ein Artikelbestand.";
-            if (DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdStockJournalWarehouse", "WarehouseID=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDsLive))
+            if (DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdStockJournalWarehouse", "WarehouseID=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 sMsg = "Auf diesem Lager wurde schon eine Lagerbuchung durchgeführt.";
             // Closed inventories do not block deletion; only open ones (IsClosed=0) do.
-            if (DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdInventory", "IsClosed=0 AND WarehouseID=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDsLive))
+            if (DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdInventory", "IsClosed=0 AND WarehouseID=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 sMsg = "Für dieses Lager ist eine Inventur geöffnet.";
-            if ( DataMethods.gbDBExists(oClientInfo, "p.WarehouseID", "tdInventory i INNER JOIN tdInventoryPos p ON i.InventoryID=p.InventoryID", "i.IsClosed=0 AND p.WarehouseID=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDsLive))
+            if ( DataMethods.gbDBExists(oClientInfo, "p.WarehouseID", "tdInventory i INNER JOIN tdInventoryPos p ON i.InventoryID=p.InventoryID", "i.IsClosed=0 AND p.WarehouseID=" + lWarehouseID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 sMsg = "Für dieses Lager existiert eine offene Inventurposition.";
 
             // Pruefen, ob das zu loeschende Lager als Standardlager eingetragen ist
@@ -128,7 +128,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             bool bOK = true;
             string sMsg = "";
 
-            rsData = DataMethods.grsGetDBRecordset(oClientInfo, "WarehouseID", "tdWarehouses", "ParentID=" + lWarehouseID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDsLive);
+            rsData = DataMethods.grsGetDBRecordset(oClientInfo, "WarehouseID", "tdWarehouses", "ParentID=" + lWarehouseID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsData.EOF)
             {
                 // A child is only deleted if its whole subtree was deleted.

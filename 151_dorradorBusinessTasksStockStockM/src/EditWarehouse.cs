@@ -27,14 +27,14 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 return;
 
             int lWarehouseID = DataTypeFunctions.glCInt(sRecordID);
-            int MainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + lWarehouseID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDsLive);
+            int MainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + lWarehouseID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // A non-zero MainParentID marks the warehouse as belonging to a main warehouse. If the
             // properties entity has no edit command, the original action is kept, and "$1" is
             // replaced by the record ID.
             if (MainParentID != 0)
             {
-                sMethodAction = DataMethods.gsGetDBValue(oClientInfo, "DefaultEditCmd", "tsEntities", "EntityName='WarehousesProperties'", sMethodAction, PublicEnums.wfEnumDataSources.wfDsData);
+                sMethodAction = DataMethods.gsGetDBValue(oClientInfo, "DefaultEditCmd", "tsEntities", "EntityName='WarehousesProperties'", sMethodAction, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sMethodAction = StringFunctions.Replace(sMethodAction, "$1", sRecordID, true);
             }
 

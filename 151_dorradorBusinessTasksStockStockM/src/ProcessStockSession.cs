@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             bool bFirst = true;
             QueryParams parameters = new QueryParams("SessionID", lSessionID);
             string fastQuery = "PosState<>1 AND SessionID=@SessionID";
-            rsData = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "PosID", "tdStockSessionPos", fastQuery, parameters, "", "PosID", PublicEnums.wfEnumDataSources.wfDsLive);
+            rsData = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "PosID", "tdStockSessionPos", fastQuery, parameters, "", "PosID", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsData.EOF)
             {
                 if (bFirst)

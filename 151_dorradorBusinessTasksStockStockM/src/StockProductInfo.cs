@@ -30,13 +30,13 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             sWhere = "ProductID=" + lProductID.ToString();
             // Division dependency is a per-product flag. When it is off, the row for division 0
             // holds the main warehouse for all divisions.
-            bDivDependency = DataMethods.gbGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", sWhere, false, PublicEnums.wfEnumDataSources.wfBoth);
+            bDivDependency = DataMethods.gbGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", sWhere, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
             sWhere = sWhere.gsClauseAnd("VariantID=" + lVariantID.ToString());
             if (bDivDependency)
                 sWhere = sWhere.gsClauseAnd("DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr);
             else
                 sWhere = sWhere.gsClauseAnd("DivisionNr=0");
-            lWarehouseID = DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", sWhere, 0, PublicEnums.wfEnumDataSources.wfBoth);
+            lWarehouseID = DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // A variant without its own main warehouse falls back to the main warehouse of the
             // product (variant 0). This recursion stops at one level, because the second call has
@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                                                                       "   AND IsSerialNumber=-1)", 
                                                                       "tdProducts",
                                                                       "ProductID=" + lProductID.ToString(),
-                                                                      "", "", PublicEnums.wfEnumDataSources.wfBoth);
+                                                                      "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rsDimensions.EOF)
                 return false;
@@ -104,7 +104,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                                                                       "   AND Mandetory=-1)",
                                                                       "tdProducts",
                                                                       "ProductID=" + lProductID.ToString(),
-                                                                      "", "", PublicEnums.wfEnumDataSources.wfBoth);
+                                                                      "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rsDimensions.EOF)
                 return false;
@@ -161,7 +161,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 
                 // The decimal sum is returned as text. Any exception is logged and also ends as
                 // "0".
-                return DataTypeFunctions.gsCStr(DataMethods.gcGetDBValue(oClientInfo, "sum(WarehouseQuantity) as SumQuantity", sTable, sWhere, 0, PublicEnums.wfEnumDataSources.wfBoth));
+                return DataTypeFunctions.gsCStr(DataMethods.gcGetDBValue(oClientInfo, "sum(WarehouseQuantity) as SumQuantity", sTable, sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
             }
             catch (Exception e)
             {
@@ -201,7 +201,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 {
                     int lMainParentID;
                         
-                    lMainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + lWarehouseID.ToString(),0, PublicEnums.wfEnumDataSources.wfBoth);
+                    lMainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + lWarehouseID.ToString(),0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     // A main location is recognised by having its own id as MainParentID.
                     if (lMainParentID == lWarehouseID) // Ist das Schwarehouse ein Hauptstandort
@@ -244,7 +244,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             rsStockWarehouse = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(WarehouseQuantity)",
                                                                        sTables,
                                                                        sWhere,
-                                                                       "", "", PublicEnums.wfEnumDataSources.wfBoth);
+                                                                       "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // SUM returns one row even when nothing matches. The value read here is relied on to
             // give 0 for that case.
@@ -303,7 +303,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 
             // Only warehouse types with UseDispo=-1 are summed, which is the stock held back from
             // disposition.
-            rsStockWarehouse = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(WarehouseQuantity)", sTables, sWhere.gsClauseAnd(" wt.UseDispo<>-1"), "", "", PublicEnums.wfEnumDataSources.wfBoth);
+            rsStockWarehouse = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(WarehouseQuantity)", sTables, sWhere.gsClauseAnd(" wt.UseDispo<>-1"), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (!rsStockWarehouse.EOF)
                 cStock = rsStockWarehouse[0].cValue;
@@ -360,13 +360,13 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             // toward its parent, and any other warehouse counts toward itself. UseDispo=2 selects
             // external warehouse types.
             rsStockWarehouse = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(WarehouseQuantity) AS Quantity,ISNULL(w.MainParentID,w.WarehouseID) as WarehouseID", sTables, sWhere.gsClauseAnd(" wt.UseDispo=2"), 
-                "ISNULL(w.MainParentID,w.WarehouseID)", "", PublicEnums.wfEnumDataSources.wfBoth);
+                "ISNULL(w.MainParentID,w.WarehouseID)", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rsStockWarehouse.EOF)
             {
                 // Each group is only counted when a supplier has this warehouse as its default
                 // warehouse. With no such supplier, the group's stock is skipped entirely.
-                lSupplierID = DataMethods.glGetDBValue(oClientInfo, "SupplierID", "tdSuppliers", "DefaultWarehouse=" + rsStockWarehouse["WarehouseID"].lValue.ToString(),0, PublicEnums.wfEnumDataSources.wfBoth);
+                lSupplierID = DataMethods.glGetDBValue(oClientInfo, "SupplierID", "tdSuppliers", "DefaultWarehouse=" + rsStockWarehouse["WarehouseID"].lValue.ToString(),0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lSupplierID != 0)
                 { 
@@ -380,7 +380,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                                                  " INNER JOIN tdExternalProductionOrderPos epop ON pp.OrderPosID=epop.OrderPosID" +
                                                  " INNER JOIN tdExternalProductionOrders epo ON epo.OrderID=epop.OrderID " + 
                                                  " INNER JOIN tdPurchaseOrders po ON epo.PurchaseOrderID=po.OrderID",
-                                                 sWhere,0, PublicEnums.wfEnumDataSources.wfBoth);
+                                                 sWhere,0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // External stock is capped at the stock in the warehouse. Example: 40 on open
                     // external orders against 25 in the warehouse counts 25.
                     if (cQuantity > rsStockWarehouse["Quantity"].cValue)
@@ -423,8 +423,8 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 
             cStock = 0;
 
-            lProductTypeID = DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfBoth);
-            bIsStock = DataMethods.glGetDBValue(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + lProductTypeID.ToString(), 0, PublicEnums.wfEnumDataSources.wfBoth) != 0;
+            lProductTypeID = DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            bIsStock = DataMethods.glGetDBValue(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + lProductTypeID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
 
             // Product types not marked as stock always report 0, so later steps never see
             // non-stock products.
@@ -433,9 +433,9 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             // Editions WWS and KFM2 read stock per division and variant. Otherwise the single
             // Stock field on the product is used, and variant and division are ignored.
             if (Editions.gbCheckDBEditions(oClientInfo, "WWS,KFM2"))
-                cStock = DataMethods.gcGetDBValue(oClientInfo, "Stock", "tdProductStockInfo WITH (NOLOCK)", "DivisionNr=" + lDivisionNr.ToString() + " AND ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString(), 0, PublicEnums.wfEnumDataSources.wfBoth);
+                cStock = DataMethods.gcGetDBValue(oClientInfo, "Stock", "tdProductStockInfo WITH (NOLOCK)", "DivisionNr=" + lDivisionNr.ToString() + " AND ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             else
-                cStock = DataMethods.gcGetDBValue(oClientInfo, "Stock", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfBoth);
+                cStock = DataMethods.gcGetDBValue(oClientInfo, "Stock", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // This is computed on every call, but it is only subtracted when
             // SalesShowStockWithoutLocked is nonzero.
@@ -500,7 +500,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             // ERPAvailability field. Planning rows, exclusions, division and date are all ignored
             // on that path.
             if (Editions.gbCheckUserEditions(oClientInfo, "FIL") && !Editions.gbCheckUserEditions(oClientInfo, "WWS"))
-                cQuantity = DataMethods.gcGetDBValue(oClientInfo, "ERPAvailability", "tdProducts", "ProductID=" + lProductID.ToString(),0, PublicEnums.wfEnumDataSources.wfBoth);
+                cQuantity = DataMethods.gcGetDBValue(oClientInfo, "ERPAvailability", "tdProducts", "ProductID=" + lProductID.ToString(),0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             else
             {
                 sWhere = "ProductID=" + lProductID.ToString();
@@ -565,7 +565,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 
                 cQuantity = DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)",
                                                  "tdProductPlanning WITH (NOLOCK)",
-                                                 sWhere, 0, PublicEnums.wfEnumDataSources.wfBoth);
+                                                 sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             }  
 
             {
@@ -611,7 +611,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             }
 
             return DataMethods.gdtGetDBValue(oClientInfo, "MIN(DeliveryDate)", "tdProductPlanning",
-                "ProductID=" + lProductID.ToString() + " AND Quantity<0", new DateTime(0), PublicEnums.wfEnumDataSources.wfBoth);
+                "ProductID=" + lProductID.ToString() + " AND Quantity<0", new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
     }
 }

@@ -133,7 +133,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             try
             {
                 // When no row exists, bInitrs still clears the properties and returns true.
-                var oRs = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdStockSessionPos", "PosID=" + moProperties.get_lProp("PosID").ToString(), "", "", PublicEnums.wfEnumDataSources.wfCache);
+                var oRs = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdStockSessionPos", "PosID=" + moProperties.get_lProp("PosID").ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 return bInitrs(oClientInfo, oRs);
             }
             catch (Exception exc)
@@ -171,13 +171,13 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 
                 // den Bewegungstyp evtl. aus der Datenbank holen
                 if (lType == 0)
-                    lType = DataMethods.glGetDBValue(oClientInfo, "MovementType", "tdStockSessionPos", "PosID=" + lPosID.ToString(), 0, PublicEnums.wfEnumDataSources.wfCache);
+                    lType = DataMethods.glGetDBValue(oClientInfo, "MovementType", "tdStockSessionPos", "PosID=" + lPosID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // Funktionalität der Bewegungsart abholen
                 bool bAddPosition, bTransferWarehouse, bTransferWarehouseDevice, bAddToNegative;
                 // The movement type flags decide below whether a missing target warehouse must be
                 // filled from the product's main warehouse.
-                Recordset oMovementTypeRs = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdStockMovementTypes", "MovementID=" + lType.ToString(), "", "", PublicEnums.wfEnumDataSources.wfCache);
+                Recordset oMovementTypeRs = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdStockMovementTypes", "MovementID=" + lType.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 oMovementTypeRs.bIsLocked = false;
                 bAddPosition = oMovementTypeRs.get_Fields("AddPosition").bValue;
                 bTransferWarehouse = oMovementTypeRs.get_Fields("TransferWarehouse").bValue;
@@ -190,7 +190,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 {
                     int lDivisionID = 0;
                     bool bCheckDivision;
-                    bCheckDivision = DataMethods.gbGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + moProperties.get_lProp("ProductID").ToString(), false, PublicEnums.wfEnumDataSources.wfCache);
+                    bCheckDivision = DataMethods.gbGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + moProperties.get_lProp("ProductID").ToString(), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (bCheckDivision)
                     {
                         lDivisionID = moProperties.get_lProp("DivisionNr");
@@ -202,14 +202,14 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                     string sClause;
                     sClause = "ProductID=" + moProperties.get_lProp("ProductID").ToString() + " AND DivisionNr=" + lDivisionID.ToString()
                         + " AND VariantID=0";
-                    moProperties.set_Prop("TargetWarehouseID", DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", sClause, 0, PublicEnums.wfEnumDataSources.wfCache));
+                    moProperties.set_Prop("TargetWarehouseID", DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", sClause, 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
                     // The product check comes after the lookup, so for device transfers without a
                     // product the lookup simply returns 0 and the error below is raised.
                     if (moProperties.get_lProp("ProductID") == 0)
                     {
                         if (!bTransferWarehouseDevice)   // bei Inventur evtl.
                         {
-                            oClientInfo.oErrors.bAdd(10026, Dictionary.gsTranslate(oClientInfo, "Es wurde kein Artikel angegeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                            oClientInfo.oErrors.bAdd(10026, Dictionary.gsTranslate(oClientInfo, "Es wurde kein Artikel angegeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                             return false;
                         }
                     }
@@ -218,7 +218,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         string sText;
                         sText = Dictionary.gsTranslate(oClientInfo, "Bei dem Artikel $1 wurde kein Hauptlager hinterlegt.");
                         sText = StringFunctions.Replace(sText, "$1", Entities.gsGetEntityDesc(oClientInfo, "Products", moProperties.get_lProp("ProductID"), 3), true);
-                        oClientInfo.oErrors.bAdd(10020, sText, "Lagerprüfung", PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10020, sText, "Lagerprüfung", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                 }
@@ -241,7 +241,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         // negative Mengen sind nicht erlaubt
                         if (moProperties.get_cProp("Quantity") < 0m)
                         {
-                            oClientInfo.oErrors.bAdd(10004, Dictionary.gsTranslate(oClientInfo, "Negative Mengen sind nicht zulässig"), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                            oClientInfo.oErrors.bAdd(10004, Dictionary.gsTranslate(oClientInfo, "Negative Mengen sind nicht zulässig"), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                             return false;
                         }
                         // unser SQL-Statement aufbauen
@@ -383,7 +383,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 // PosID is reset so that a retry draws a new ID and does not update a row that may
                 // never have been written.
                 moProperties.set_Prop("PosID", 0);
-                oClientInfo.oErrors.bAdd(12003, Dictionary.gsTranslate(oClientInfo, "Die Positionsinformationen konnten nicht gespeichert werden."), Dictionary.gsTranslate(oClientInfo, "Position speichern"), PublicEnums.wfEnumErrorTypes.wfError);
+                oClientInfo.oErrors.bAdd(12003, Dictionary.gsTranslate(oClientInfo, "Die Positionsinformationen konnten nicht gespeichert werden."), Dictionary.gsTranslate(oClientInfo, "Position speichern"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 throw new wfAppException("StockSessionPos - bSave:" + exc.Message);
             }
         }
@@ -472,7 +472,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             {
                 if (lSessionID <= 0)
                 {
-                    oClientInfo.oErrors.bAdd(12002, Dictionary.gsTranslate(oClientInfo, "Es wurde keine Sitzung angegeben"), Dictionary.gsTranslate(oClientInfo, "Position speichern"), PublicEnums.wfEnumErrorTypes.wfError);
+                    oClientInfo.oErrors.bAdd(12002, Dictionary.gsTranslate(oClientInfo, "Es wurde keine Sitzung angegeben"), Dictionary.gsTranslate(oClientInfo, "Position speichern"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -480,7 +480,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 // aktuellen Status der Position holen
                 if (moProperties.get_lProp("PosID") != 0)
                 {
-                    nPosState = (dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates)DataMethods.glGetDBValue(oClientInfo, "PosState", "tdStockSessionPos", "PosID=" + moProperties.get_lProp("PosID").ToString(), (int)dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfePosIdle, PublicEnums.wfEnumDataSources.wfCache);
+                    nPosState = (dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates)DataMethods.glGetDBValue(oClientInfo, "PosState", "tdStockSessionPos", "PosID=" + moProperties.get_lProp("PosID").ToString(), (int)dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfePosIdle, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     moProperties.set_Prop("PosState", nPosState);
                 }
                 else
@@ -508,7 +508,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         SetProcessFlag(oClientInfo, false);
                     // A generic error is added only when the failing step reported none.
                     if (oClientInfo.oErrors.lCount() == 0)
-                        oClientInfo.oErrors.bAdd(12004, Dictionary.gsTranslate(oClientInfo, "Bei der Verarbeitung der Position ist ein Fehler aufgetreten."), Dictionary.gsTranslate(oClientInfo, "Position speichern"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(12004, Dictionary.gsTranslate(oClientInfo, "Bei der Verarbeitung der Position ist ein Fehler aufgetreten."), Dictionary.gsTranslate(oClientInfo, "Position speichern"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -519,7 +519,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             }
             catch (Exception exc)
             {
-                oClientInfo.oErrors.bAdd(12001, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern der Postion - ") + exc.Message, Dictionary.gsTranslate(oClientInfo, "Position speichern"), PublicEnums.wfEnumErrorTypes.wfError);
+                oClientInfo.oErrors.bAdd(12001, Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern der Postion - ") + exc.Message, Dictionary.gsTranslate(oClientInfo, "Position speichern"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
         }
@@ -543,14 +543,14 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 if (!moStockMain.bRemoveMovement(oClientInfo, moProperties))
                 {
                     if (oClientInfo.oErrors.lCount() == 0)
-                        oClientInfo.oErrors.bAdd(11004, Dictionary.gsTranslate(oClientInfo, "Die Position konnte nicht gelöscht werden."), Dictionary.gsTranslate(oClientInfo, "Position löschen"), PublicEnums.wfEnumErrorTypes.wfError, 0);
+                        oClientInfo.oErrors.bAdd(11004, Dictionary.gsTranslate(oClientInfo, "Die Position konnte nicht gelöscht werden."), Dictionary.gsTranslate(oClientInfo, "Position löschen"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
                 // prüfen, ob die Position im Journal verwendet wird
-                if (DataMethods.gbDBExists(oClientInfo, "PosID", "tdStockJournalMain", "PosID=" + moProperties.get_lProp("PosID").ToString(), PublicEnums.wfEnumDataSources.wfCache))
+                if (DataMethods.gbDBExists(oClientInfo, "PosID", "tdStockJournalMain", "PosID=" + moProperties.get_lProp("PosID").ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
-                    oClientInfo.oErrors.bAdd(11005, Dictionary.gsTranslate(oClientInfo, "Die Position wird im Journal noch verwendet und kann daher nicht gelöscht werden.") + " (PosID=" + moProperties.get_lProp("PosID").ToString() + ")", "Position löschen", PublicEnums.wfEnumErrorTypes.wfError);
+                    oClientInfo.oErrors.bAdd(11005, Dictionary.gsTranslate(oClientInfo, "Die Position wird im Journal noch verwendet und kann daher nicht gelöscht werden.") + " (PosID=" + moProperties.get_lProp("PosID").ToString() + ")", "Position löschen", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -559,7 +559,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 // Exactly one row must be deleted. Both 0 and more than 1 count as failure.
                 if (iRecords != 1)
                 {
-                    oClientInfo.oErrors.bAdd(11003, Dictionary.gsTranslate(oClientInfo, "Die Position konnte nicht aus der Erfassung entfernt werden. (Anzahl:") + iRecords.ToString() + ")", "Position löschen", PublicEnums.wfEnumErrorTypes.wfError);
+                    oClientInfo.oErrors.bAdd(11003, Dictionary.gsTranslate(oClientInfo, "Die Position konnte nicht aus der Erfassung entfernt werden. (Anzahl:") + iRecords.ToString() + ")", "Position löschen", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -598,7 +598,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             {
                 if (moProperties.get_lProp("PosID") == 0)
                 {
-                    oClientInfo.oErrors.bAdd(11002, Dictionary.gsTranslate(oClientInfo, "Es wurde keine PositionsID übergeben."), Dictionary.gsTranslate(oClientInfo, "Position löschen"), PublicEnums.wfEnumErrorTypes.wfError);
+                    oClientInfo.oErrors.bAdd(11002, Dictionary.gsTranslate(oClientInfo, "Es wurde keine PositionsID übergeben."), Dictionary.gsTranslate(oClientInfo, "Position löschen"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -611,7 +611,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             }
             catch (Exception exc)
             {
-                oClientInfo.oErrors.bAdd(11001, Dictionary.gsTranslate(oClientInfo, "Fehler beim Löschen der Postion - ") + exc.Message, Dictionary.gsTranslate(oClientInfo, "Position löschen"), PublicEnums.wfEnumErrorTypes.wfError);
+                oClientInfo.oErrors.bAdd(11001, Dictionary.gsTranslate(oClientInfo, "Fehler beim Löschen der Postion - ") + exc.Message, Dictionary.gsTranslate(oClientInfo, "Position löschen"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 oClientInfo.LogSysEvent("Fehler beim Löschen der Postion - " + exc.Message);
                 return false;
             }
@@ -645,10 +645,10 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             sErrorText += moProperties.get_lProp("SessionID").ToString();
             sErrorText += "</SessionID>";
             sErrorText += "<Error>";
-            sErrorText += oClientInfo.oErrors.sErrText(PublicEnums.wfEnumErrorTypes.wfError);
+            sErrorText += oClientInfo.oErrors.sErrText(PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
             sErrorText += "</Error>";
             sErrorText += "<Warning>";
-            sErrorText += oClientInfo.oErrors.sErrText(PublicEnums.wfEnumErrorTypes.wfWarning);
+            sErrorText += oClientInfo.oErrors.sErrText(PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning);
             sErrorText += "</Warning>";
             sErrorText += "<PosID>";
             sErrorText += lPosID.ToString();
@@ -680,7 +680,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             int i = 0;                                // Schlaufenzaehler
 
             // alle Felder aus der Datenbank holen
-            oRs = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdStockSessionPos", "1=0", "", "", PublicEnums.wfEnumDataSources.wfCache);
+            oRs = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdStockSessionPos", "1=0", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Array mit der richtigen größe dimensionieren
             masFieldsRet = new string[oRs.Fields.Count() - 1 + 1];
@@ -707,7 +707,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             int i = 0;                                // Schlaufenzaehler
 
             // alle Felder aus der Datenbank holen
-            oRs = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdStockSessionPos", "1=0", "", "", PublicEnums.wfEnumDataSources.wfCache);
+            oRs = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdStockSessionPos", "1=0", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Array mit der richtigen größe dimensionieren
             masTypesRet = new DataTypeFunctions.wfEnumDataTypes[oRs.Fields.Count() - 1 + 1];
@@ -766,21 +766,21 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 // from the stored row. This overwrites even the values that were passed in.
                 if (lProductID == 0 || sUnit.bIsNullOrEmpty())
                 {
-                    lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdStockSessionPos", "PosID= " + lPosID.ToString(), 0, PublicEnums.wfEnumDataSources.wfCache);
-                    sUnit = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdStockSessionPos", "PosID= " + lPosID.ToString(), "", PublicEnums.wfEnumDataSources.wfCache);
-                    sProductInfo = DataMethods.gsGetDBValue(oClientInfo, "ProductInfo", "tdStockSessionPos", "PosID= " + lPosID.ToString(), "", PublicEnums.wfEnumDataSources.wfCache);
-                    cnewQuantity = DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdStockSessionPos", "PosID= " + lPosID.ToString(), 0m, PublicEnums.wfEnumDataSources.wfCache);
-                    lSourceWarehouse = DataMethods.glGetDBValue(oClientInfo, "SourceWarehouseID", "tdStockSessionPos", "PosID= " + lPosID.ToString(), 0, PublicEnums.wfEnumDataSources.wfCache);
-                    lTargetWarehouse = DataMethods.glGetDBValue(oClientInfo, "TargetWarehouseID", "tdStockSessionPos", "PosID= " + lPosID.ToString(), 0, PublicEnums.wfEnumDataSources.wfCache);
+                    lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdStockSessionPos", "PosID= " + lPosID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    sUnit = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdStockSessionPos", "PosID= " + lPosID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    sProductInfo = DataMethods.gsGetDBValue(oClientInfo, "ProductInfo", "tdStockSessionPos", "PosID= " + lPosID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    cnewQuantity = DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdStockSessionPos", "PosID= " + lPosID.ToString(), 0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    lSourceWarehouse = DataMethods.glGetDBValue(oClientInfo, "SourceWarehouseID", "tdStockSessionPos", "PosID= " + lPosID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    lTargetWarehouse = DataMethods.glGetDBValue(oClientInfo, "TargetWarehouseID", "tdStockSessionPos", "PosID= " + lPosID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 sFunction = "Check general";
                 int lMovementType;
                 lMovementType = oProperties.get_lProp("MovementType");
                 if (lMovementType == 0)
-                    lMovementType = DataMethods.glGetDBValue(oClientInfo, "MovementType", "tdStockSessionPos", "PosID=" + lPosID.ToString(), 0, PublicEnums.wfEnumDataSources.wfCache);
+                    lMovementType = DataMethods.glGetDBValue(oClientInfo, "MovementType", "tdStockSessionPos", "PosID=" + lPosID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lMovementType == 0)
                 {
-                    oClientInfo.oErrors.bAdd(10005, Dictionary.gsTranslate(oClientInfo, "Es wurde keine Bewegungsart angegeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                    oClientInfo.oErrors.bAdd(10005, Dictionary.gsTranslate(oClientInfo, "Es wurde keine Bewegungsart angegeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
                 if (!EntityPermissions.gbGetEntityPermission(oClientInfo, "StockMovementTypes", lMovementType, ""))
@@ -788,7 +788,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                     sText = "Für die Bewegungsart '$1$' haben Sie keine Berechtigungen.";
                     sText = Dictionary.gsTranslate(oClientInfo, sText);
                     sText = StringFunctions.Replace(sText, "$1$", Entities.gsGetEntityDesc(oClientInfo, "StockMovementTypes", lMovementType), true);
-                    oClientInfo.oErrors.bAdd(10017, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                    oClientInfo.oErrors.bAdd(10017, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -804,14 +804,14 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 if (Period.gbPeriodLocked(oClientInfo, Period.glDate2Period(oClientInfo, dtDate)))
                 {
                     sText = "Die Periode des Buchungsdatums ist gesperrt.";
-                    oClientInfo.oErrors.bAdd(10018, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                    oClientInfo.oErrors.bAdd(10018, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
                 // Funktionalität der Bewegungsart abholen
                 bool bAddPosition, bTransferWarehouse, bTransferWarehouseDevice, bAddToNegative, bNoEmptySource;
                 sFunction = "Check MovementTypes";
-                oRs = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdStockMovementTypes", "MovementID=" + lMovementType.ToString(), "", "", PublicEnums.wfEnumDataSources.wfCache);
+                oRs = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdStockMovementTypes", "MovementID=" + lMovementType.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 oRs.bIsLocked = false;
                 bAddPosition = oRs.get_Fields("AddPosition").bValue;
                 bTransferWarehouse = oRs.get_Fields("TransferWarehouse").bValue;
@@ -828,7 +828,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 {
                     if (!bTransferWarehouseDevice && lMovementType != (int)dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockMovementTypes.wfmtInventoryRegister)
                     {
-                        oClientInfo.oErrors.bAdd(10024, Dictionary.gsTranslate(oClientInfo, "Es wurde keine Menge angegeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10024, Dictionary.gsTranslate(oClientInfo, "Es wurde keine Menge angegeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                 }
@@ -836,7 +836,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 {
                     if (!bTransferWarehouseDevice)
                     {
-                        oClientInfo.oErrors.bAdd(10025, Dictionary.gsTranslate(oClientInfo, "Es wurde kein Artikel angegeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10025, Dictionary.gsTranslate(oClientInfo, "Es wurde kein Artikel angegeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                 }
@@ -846,7 +846,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 {
                     if (moProperties.get_lProp("SourceWarehouseID") == 0)
                     {
-                        oClientInfo.oErrors.bAdd(10022, Dictionary.gsTranslate(oClientInfo, "Bei der Bewegungsart muss ein Quelllager angegeben werden."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10022, Dictionary.gsTranslate(oClientInfo, "Bei der Bewegungsart muss ein Quelllager angegeben werden."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                 }
@@ -866,7 +866,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 {
                     int lVariantID = 0;
                     bool bCheckDivision;
-                    bCheckDivision = DataMethods.gbGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + moProperties.get_lProp("ProductID").ToString(), false, PublicEnums.wfEnumDataSources.wfCache);
+                    bCheckDivision = DataMethods.gbGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + moProperties.get_lProp("ProductID").ToString(), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // The variable is named as a variant ID, but it holds the division number that
                     // is used in the clause.
                     if (bCheckDivision)
@@ -876,12 +876,12 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                     string sClause;
                     sClause = "ProductID=" + moProperties.get_lProp("ProductID").ToString() + " AND DivisionNr=" + lVariantID.ToString()
                                 + " AND VariantID=0";
-                    moProperties.set_Prop("TargetWarehouseID", DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", sClause, 0, PublicEnums.wfEnumDataSources.wfCache));
+                    moProperties.set_Prop("TargetWarehouseID", DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", sClause, 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
                     if (moProperties.get_lProp("TargetWarehouseID") == 0)
                     {
                         sText = Dictionary.gsTranslate(oClientInfo, "Bei dem Artikel $1 wurde kein Hauptlager hinterlegt.");
                         sText = StringFunctions.Replace(sText, "$1", Entities.gsGetEntityDesc(oClientInfo, "Products", moProperties.get_lProp("ProductID"), 3), true);
-                        oClientInfo.oErrors.bAdd(10021, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10021, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                 }
@@ -893,7 +893,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 {
                     if (lSourceWarehouse == lTargetWarehouse)
                     {
-                        oClientInfo.oErrors.bAdd(10006, Dictionary.gsTranslate(oClientInfo, "Bei einer Umbuchung müssen Quell- und Ziellager unterschiedlich sein."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10006, Dictionary.gsTranslate(oClientInfo, "Bei einer Umbuchung müssen Quell- und Ziellager unterschiedlich sein."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                 }
@@ -913,7 +913,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         // on a whole ID. For example, 12 is not found inside "112,5".
                         if (StringFunctions.InStr(0, "," + sWarehouses + ",", "," + lTargetWarehouse.ToString() + ",") > 0)
                         {
-                            oClientInfo.oErrors.bAdd(10006, Dictionary.gsTranslate(oClientInfo, "Bei einer Umbuchung darf das Ziellager kein untergeordneter Stellplatz des Quelllagers sein."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                            oClientInfo.oErrors.bAdd(10006, Dictionary.gsTranslate(oClientInfo, "Bei einer Umbuchung darf das Ziellager kein untergeordneter Stellplatz des Quelllagers sein."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                             return false;
                         }
                     }
@@ -930,7 +930,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         lMainParentID = oClientInfo.oSessionCache.glGetValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(lSourceWarehouse), 0);
                     else
                     {
-                        lMainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + lSourceWarehouse.ToString(), 0, PublicEnums.wfEnumDataSources.wfCache);
+                        lMainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + lSourceWarehouse.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         oClientInfo.oSessionCache.gbSetValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(lSourceWarehouse), lMainParentID);
                     }
 
@@ -938,20 +938,20 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         lMainParentID = lSourceWarehouse;
 
                     // Division muss im Lager hinterlegt sein
-                    if (!DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdWarehouseDivisions", "DivisionID=" + lDivisionNr.ToString() + " AND WarehouseID=" + lMainParentID.ToString(), PublicEnums.wfEnumDataSources.wfCache))
+                    if (!DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdWarehouseDivisions", "DivisionID=" + lDivisionNr.ToString() + " AND WarehouseID=" + lMainParentID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         sText = Dictionary.gsTranslate(oClientInfo, "Diese Betriebsstätte hat keinen Zugriff auf das Quelllager '$1'. Bitte prüfen Sie die für dieses Lager zugelassenen Betriebsstätten im Lagerstamm.");
-                        sText = StringFunctions.Replace(sText, "$1", DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lMainParentID.ToString(), "", PublicEnums.wfEnumDataSources.wfCache), true);
-                        oClientInfo.oErrors.bAdd(10007, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        sText = StringFunctions.Replace(sText, "$1", DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lMainParentID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
+                        oClientInfo.oErrors.bAdd(10007, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
 
                     // Lagertyp darf nicht gesperrt sein
                     int lWarehouseType;
-                    lWarehouseType = DataMethods.glGetDBValue(oClientInfo, "WarehouseType", "tdWarehouses", "WarehouseID=" + lMainParentID.ToString(), 0, PublicEnums.wfEnumDataSources.wfCache);
-                    if (DataMethods.glGetDBValue(oClientInfo, "Blocked", "tdWarehouseTypes", "WarehouseTypeID=" + lWarehouseType.ToString(), 0, PublicEnums.wfEnumDataSources.wfCache) != 0)
+                    lWarehouseType = DataMethods.glGetDBValue(oClientInfo, "WarehouseType", "tdWarehouses", "WarehouseID=" + lMainParentID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    if (DataMethods.glGetDBValue(oClientInfo, "Blocked", "tdWarehouseTypes", "WarehouseTypeID=" + lWarehouseType.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0)
                     {
-                        oClientInfo.oErrors.bAdd(10009, Dictionary.gsTranslate(oClientInfo, "Das angegebene Quelllager ist gesperrt."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10009, Dictionary.gsTranslate(oClientInfo, "Das angegebene Quelllager ist gesperrt."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
 
@@ -970,7 +970,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                             string sMovementExclusion2;
                             // Bei bestimmten Sperren (z.B. Inventur) sollen Buchungen zugelassen werden
                             sClause = "StockLockID=" + lLockID.ToString();
-                            sMovementExclusion2 = DataMethods.gsGetDBValue(oClientInfo, "LockType", "tdStockLockInfo", sClause, "", PublicEnums.wfEnumDataSources.wfCache);
+                            sMovementExclusion2 = DataMethods.gsGetDBValue(oClientInfo, "LockType", "tdStockLockInfo", sClause, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             switch (StringFunctions.LCase(sMovementExclusion2) ?? "")
                             {
                                 // Inventur
@@ -990,10 +990,10 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         }
                         sLockType = Dictionary.gsTranslate(oClientInfo, sLockType);
                         sText = Dictionary.gsTranslate(oClientInfo, "Der Artikel ($1$) kann von dem angegebenen Quelllager ($2$) nicht gebucht werden ($3$).");
-                        sText = StringFunctions.Replace(sText, "$1$", DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfCache), true);
-                        sText = StringFunctions.Replace(sText, "$2$", DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lSourceWarehouse.ToString(), "", PublicEnums.wfEnumDataSources.wfCache), true);
+                        sText = StringFunctions.Replace(sText, "$1$", DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
+                        sText = StringFunctions.Replace(sText, "$2$", DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lSourceWarehouse.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
                         sText = StringFunctions.Replace(sText, "$3$", sLockType, true);
-                        oClientInfo.oErrors.bAdd(10013, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10013, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                 }
@@ -1006,7 +1006,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         lMainParentID = oClientInfo.oSessionCache.glGetValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(lTargetWarehouse), 0);
                     else
                     {
-                        lMainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + lTargetWarehouse.ToString(), 0, PublicEnums.wfEnumDataSources.wfCache);
+                        lMainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + lTargetWarehouse.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         oClientInfo.oSessionCache.gbSetValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(lTargetWarehouse), lMainParentID);
                     }
 
@@ -1014,28 +1014,28 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         lMainParentID = lTargetWarehouse;
 
                     // Division muss im Lager hinterlegt sein
-                    if (!DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdWarehouseDivisions", "DivisionID=" + lDivisionNr.ToString() + " AND WarehouseID=" + lMainParentID.ToString(), PublicEnums.wfEnumDataSources.wfCache))
+                    if (!DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdWarehouseDivisions", "DivisionID=" + lDivisionNr.ToString() + " AND WarehouseID=" + lMainParentID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         sText = Dictionary.gsTranslate(oClientInfo, "Diese Betriebsstätte hat keinen Zugriff auf das Ziellager '$1'. Bitte prüfen Sie die für dieses Lager zugelassenen Betriebsstätten im Lagerstamm.");
-                        sText = StringFunctions.Replace(sText, "$1", DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lMainParentID.ToString(), "", PublicEnums.wfEnumDataSources.wfCache), true);
-                        oClientInfo.oErrors.bAdd(10008, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        sText = StringFunctions.Replace(sText, "$1", DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lMainParentID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
+                        oClientInfo.oErrors.bAdd(10008, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
 
                     // Lagertyp darf nicht gesperrt sein
                     int lWarehouseType;
-                    lWarehouseType = DataMethods.glGetDBValue(oClientInfo, "WarehouseType", "tdWarehouses", "WarehouseID=" + lMainParentID.ToString(), 0, PublicEnums.wfEnumDataSources.wfCache);
-                    if (DataMethods.glGetDBValue(oClientInfo, "Blocked", "tdWarehouseTypes", "WarehouseTypeID=" + lWarehouseType.ToString(), 0, PublicEnums.wfEnumDataSources.wfCache) != 0)
+                    lWarehouseType = DataMethods.glGetDBValue(oClientInfo, "WarehouseType", "tdWarehouses", "WarehouseID=" + lMainParentID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    if (DataMethods.glGetDBValue(oClientInfo, "Blocked", "tdWarehouseTypes", "WarehouseTypeID=" + lWarehouseType.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0)
                     {
-                        oClientInfo.oErrors.bAdd(10014, Dictionary.gsTranslate(oClientInfo, "Das angegebene Ziellager ist gesperrt."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10014, Dictionary.gsTranslate(oClientInfo, "Das angegebene Ziellager ist gesperrt."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
 
                     // Ziellager muss de.Buchbar sein
-                    lWarehouseType = DataMethods.glGetDBValue(oClientInfo, "WarehouseType", "tdWarehouses", "WarehouseID=" + lTargetWarehouse.ToString(), 0, PublicEnums.wfEnumDataSources.wfCache);
-                    if (DataMethods.glGetDBValue(oClientInfo, "HasStocks", "tdWarehouseTypes", "WarehouseTypeID=" + lWarehouseType.ToString(), 0, PublicEnums.wfEnumDataSources.wfCache) == 0)
+                    lWarehouseType = DataMethods.glGetDBValue(oClientInfo, "WarehouseType", "tdWarehouses", "WarehouseID=" + lTargetWarehouse.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    if (DataMethods.glGetDBValue(oClientInfo, "HasStocks", "tdWarehouseTypes", "WarehouseTypeID=" + lWarehouseType.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) == 0)
                     {
-                        oClientInfo.oErrors.bAdd(10011, Dictionary.gsTranslate(oClientInfo, "Das angegebene Ziellager kann nicht bebucht werden."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10011, Dictionary.gsTranslate(oClientInfo, "Das angegebene Ziellager kann nicht bebucht werden."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
 
@@ -1052,7 +1052,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                             string sMovementExclusion2;
                             // Bei bestimmten Sperren (z.B. Inventur) sollen Buchungen zugelassen werden
                             sClause = "StockLockID=" + lLockID.ToString();
-                            sMovementExclusion2 = DataMethods.gsGetDBValue(oClientInfo, "LockType", "tdStockLockInfo", sClause, "", PublicEnums.wfEnumDataSources.wfCache);
+                            sMovementExclusion2 = DataMethods.gsGetDBValue(oClientInfo, "LockType", "tdStockLockInfo", sClause, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                             switch (StringFunctions.LCase(sMovementExclusion2) ?? "")
                             {
                                 // Inventur
@@ -1072,10 +1072,10 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         }
                         sLockType = Dictionary.gsTranslate(oClientInfo, sLockType);
                         sText = Dictionary.gsTranslate(oClientInfo, "Der Artikel ($1$) kann auf das angegebene Ziellager ($2$) nicht gebucht werden ($3$).");
-                        sText = StringFunctions.Replace(sText, "$1$", DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfCache), true);
-                        sText = StringFunctions.Replace(sText, "$2$", DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lTargetWarehouse.ToString(), "", PublicEnums.wfEnumDataSources.wfCache), true);
+                        sText = StringFunctions.Replace(sText, "$1$", DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
+                        sText = StringFunctions.Replace(sText, "$2$", DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + lTargetWarehouse.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
                         sText = StringFunctions.Replace(sText, "$3$", sLockType, true);
-                        oClientInfo.oErrors.bAdd(10012, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10012, sText, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                 }
@@ -1084,10 +1084,10 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 bool bIsStock;
                 // The default is true, so a product that is missing or has no type is treated as
                 // stockable.
-                bIsStock = DataMethods.gbGetDBValue(oClientInfo, "IsStock", "tdProductTypes as pt inner join tdProducts as p on pt.ProductTypeID=p.ProductType", "ProductID=" + lProductID.ToString(), true, PublicEnums.wfEnumDataSources.wfCache);
+                bIsStock = DataMethods.gbGetDBValue(oClientInfo, "IsStock", "tdProductTypes as pt inner join tdProducts as p on pt.ProductTypeID=p.ProductType", "ProductID=" + lProductID.ToString(), true, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!bIsStock)
                 {
-                    oClientInfo.oErrors.bAdd(10001, Dictionary.gsTranslate(oClientInfo, "Dieser Artikel ist nicht lagerfähig."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                    oClientInfo.oErrors.bAdd(10001, Dictionary.gsTranslate(oClientInfo, "Dieser Artikel ist nicht lagerfähig."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
                 // Positions that add stock never consume a reservation, so the link is cleared
@@ -1107,16 +1107,16 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         decimal cQuantityRemoved = oReservationPos.get_cQuantityRemoved(oClientInfo);
                         if (lProductID == 0)
                         {
-                            oClientInfo.oErrors.bAdd(10035, Dictionary.gsTranslate(oClientInfo, "Sie haben keinen Artikel zu dieser Reservierungsbuchung gewählt."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                            oClientInfo.oErrors.bAdd(10035, Dictionary.gsTranslate(oClientInfo, "Sie haben keinen Artikel zu dieser Reservierungsbuchung gewählt."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                             return false;
                         }
 
                         if (lResProductID != lProductID)
                         {
-                            oClientInfo.oErrors.bAdd(10030, Dictionary.gsTranslate(oClientInfo, "Der Artikel stimmt nicht mit der Reservierungsposition überein."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                            oClientInfo.oErrors.bAdd(10030, Dictionary.gsTranslate(oClientInfo, "Der Artikel stimmt nicht mit der Reservierungsposition überein."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                             return false;
                         }
-                        decimal cOldQuantity = DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdStockSessionPos", "PosID= " + lPosID.ToString(), 0m, PublicEnums.wfEnumDataSources.wfCache);
+                        decimal cOldQuantity = DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdStockSessionPos", "PosID= " + lPosID.ToString(), 0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         // The net change is new minus old quantity; with an old quantity of 3, a
                         // new quantity of 5 and 1 still assigned but not removed, 5 - 3 = 2 > 1,
                         // so the reservation is assigned again. The assignment is also repeated
@@ -1127,7 +1127,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                             // removed; with 5 new and 2 removed, 7 is passed.
                             if (!dorrador.BusinessTasks.Stock.StockReservation.ReservationFunctions.gbAssignReservation(oClientInfo, moProperties.get_lProp("ReservationPosID"), lSourceWarehouse, 0, sProductInfo, cnewQuantity + cQuantityRemoved, true, true, lMovementType))
                             {
-                                oClientInfo.oErrors.bAdd(10033, Dictionary.gsTranslate(oClientInfo, "Folgender Fehler ist beim automatischen Setzen der Reservierung aufgetreten:") + oClientInfo.oErrors.sErrText(), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                                oClientInfo.oErrors.bAdd(10033, Dictionary.gsTranslate(oClientInfo, "Folgender Fehler ist beim automatischen Setzen der Reservierung aufgetreten:") + oClientInfo.oErrors.sErrText(), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                 return false;
                             }
                             else
@@ -1144,13 +1144,13 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                                 {
                                     if (oReservationPos.oMember.get_cProp("BaseQuantity") > cAssignedAndNotRemoved)
                                     {
-                                        oClientInfo.oErrors.bAdd(10034, Dictionary.gsTranslate(oClientInfo, "Für den Artikel wurde nicht ausreichend zugeordnet."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                                        oClientInfo.oErrors.bAdd(10034, Dictionary.gsTranslate(oClientInfo, "Für den Artikel wurde nicht ausreichend zugeordnet."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                         return false;
                                     }
                                 }
                                 else if (cnewQuantity - cOldQuantity > cAssignedAndNotRemoved)
                                 {
-                                    oClientInfo.oErrors.bAdd(10034, Dictionary.gsTranslate(oClientInfo, "Für den Artikel wurde nicht ausreichend zugeordnet."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                                    oClientInfo.oErrors.bAdd(10034, Dictionary.gsTranslate(oClientInfo, "Für den Artikel wurde nicht ausreichend zugeordnet."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                     return false;
                                 }
                             }
@@ -1189,7 +1189,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                     // wenn keine Varianteninformationen übergeben wurden => Fehler
                     if (sProductInfo.bIsNullOrEmpty())
                     {
-                        oClientInfo.oErrors.bAdd(10015, Dictionary.gsTranslate(oClientInfo, "Es wurde keine Varianten-/Chargendefinition übergeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10015, Dictionary.gsTranslate(oClientInfo, "Es wurde keine Varianten-/Chargendefinition übergeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
 
@@ -1197,7 +1197,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                     if (!oXmlDoc.loadXML(sProductInfo))
                     {
                         // lt. API dann einen anderen Fehler
-                        oClientInfo.oErrors.bAdd(10016, Dictionary.gsTranslate(oClientInfo, "Fehler beim Einlesen der Varianten-/Chargeninformation: ") + oXmlDoc.parseError.reason, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10016, Dictionary.gsTranslate(oClientInfo, "Fehler beim Einlesen der Varianten-/Chargeninformation: ") + oXmlDoc.parseError.reason, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
 
                     }
@@ -1205,7 +1205,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                     // korrekte Informationen keine, dann Fehler
                     if (oXmlDoc.xml.bIsNullOrEmpty())
                     {
-                        oClientInfo.oErrors.bAdd(10009, Dictionary.gsTranslate(oClientInfo, "Es wurde keine gültige Varianten-/Chargendefinition übergeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10009, Dictionary.gsTranslate(oClientInfo, "Es wurde keine gültige Varianten-/Chargendefinition übergeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                     // die Gesamtmenge holen
@@ -1218,7 +1218,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                     // mit Menge in der Position vergleichen
                     if (cnewQuantity != DataTypeFunctions.gcCCur(sConX))
                     {
-                        oClientInfo.oErrors.bAdd(10002, Dictionary.gsTranslate(oClientInfo, "Die Varianten-/Chargendefinition ist nicht vollständig"), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                        oClientInfo.oErrors.bAdd(10002, Dictionary.gsTranslate(oClientInfo, "Die Varianten-/Chargendefinition ist nicht vollständig"), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                     // Prüfung der einzelnen Variantenpositionen durchlaufen
@@ -1235,11 +1235,11 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                             sSQL = "VariantID=" + lVariantID.ToString();
                             sSQL = sSQL.gsClauseAnd("NOT EXISTS ( SELECT DimensionID FROM tdProductDimensions pd WHERE ProductID=" + lProductID.ToString() + " AND pd.DimensionID=tdDimensionCombinations.DimensionID )");
                             // This finds dimensions of the variant that the product no longer has.
-                            test = DataMethods.gbDBExists(oClientInfo, "DimensionID", "tdDimensionCombinations", sSQL, PublicEnums.wfEnumDataSources.wfCache);
+                            test = DataMethods.gbDBExists(oClientInfo, "DimensionID", "tdDimensionCombinations", sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData);
                             if (test)
                             {
                                 // Varianten prüfen (wenn alle Dimensionen(!) angegeben wurden)
-                                oClientInfo.oErrors.bAdd(10032, Dictionary.gsTranslate(oClientInfo, "Die Dimensionen haben sich geändert."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                                oClientInfo.oErrors.bAdd(10032, Dictionary.gsTranslate(oClientInfo, "Die Dimensionen haben sich geändert."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                 return false;
                             }
                             if (!GeneralProperties.gbGetGeneralProperty(oClientInfo, "SkipCheckVariantDimensions", false))
@@ -1248,11 +1248,11 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                                 sSQL = sSQL.gsClauseAnd("NOT EXISTS ( SELECT DimensionID FROM tdDimensionCombinations dc WHERE VariantID=" + lVariantID.ToString() + " AND dc.DimensionID=pd.DimensionID)");
                                 // This finds non-serial dimensions of the product that the variant
                                 // does not cover.
-                                test = DataMethods.gbDBExists(oClientInfo, "pd.DimensionID", "tdProductDimensions pd " + " INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID" + " INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID", sSQL, PublicEnums.wfEnumDataSources.wfCache);
+                                test = DataMethods.gbDBExists(oClientInfo, "pd.DimensionID", "tdProductDimensions pd " + " INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID" + " INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID", sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData);
                                 if (test)
                                 {
                                     // Varianten prüfen (wenn alle Dimensionen(!) angegeben wurden)
-                                    oClientInfo.oErrors.bAdd(10032, Dictionary.gsTranslate(oClientInfo, "Die Variantendimensionen sind nicht vollständig angegeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                                    oClientInfo.oErrors.bAdd(10032, Dictionary.gsTranslate(oClientInfo, "Die Variantendimensionen sind nicht vollständig angegeben."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                     return false;
                                 }
                             }
@@ -1265,7 +1265,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         cQuantity = cQuantity - cQuantity2;
                         if (cQuantity2 < 0m)
                         {
-                            oClientInfo.oErrors.bAdd(10023, Dictionary.gsTranslate(oClientInfo, "Negative Variantenmengen sind nicht zulässig"), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                            oClientInfo.oErrors.bAdd(10023, Dictionary.gsTranslate(oClientInfo, "Negative Variantenmengen sind nicht zulässig"), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                             return false;
                         }
                         XmlNode oConX3;
@@ -1292,9 +1292,9 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                                     lGroupCount = lGroupCount + 1;
 
                                 // prüfen, ob die Gruppe existiert
-                                if (!DataMethods.gbDBExists(oClientInfo, "tdSerialNumbers.ProductID", "tdSerialNumbers inner join tdProductDimensions on tdSerialNumbers.DimensionID=tdProductDimensions.DimensionID and tdSerialNumbers.ProductID = tdProductDimensions.ProductID", "tdSerialNumbers.ProductID=" + lProductID.ToString() + " AND IdentGroup=" + DataTypeFunctions.glCInt(asGroups[j]).ToString(), PublicEnums.wfEnumDataSources.wfCache))
+                                if (!DataMethods.gbDBExists(oClientInfo, "tdSerialNumbers.ProductID", "tdSerialNumbers inner join tdProductDimensions on tdSerialNumbers.DimensionID=tdProductDimensions.DimensionID and tdSerialNumbers.ProductID = tdProductDimensions.ProductID", "tdSerialNumbers.ProductID=" + lProductID.ToString() + " AND IdentGroup=" + DataTypeFunctions.glCInt(asGroups[j]).ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                                 {
-                                    oClientInfo.oErrors.bAdd(10031, Dictionary.gsTranslate(oClientInfo, "Die Seriennummerndimensionen haben sich geändert."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                                    oClientInfo.oErrors.bAdd(10031, Dictionary.gsTranslate(oClientInfo, "Die Seriennummerndimensionen haben sich geändert."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                     return false;
                                 }
 
@@ -1307,7 +1307,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                             // wenn Anzahl der gefundenen Gruppen <> Varianten-Menge dann Fehler
                             if ((decimal)lGroupCount != cQuantity2)
                             {
-                                oClientInfo.oErrors.bAdd(10003, Dictionary.gsTranslate(oClientInfo, "Variantendefinition ist nicht korrekt"), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                                oClientInfo.oErrors.bAdd(10003, Dictionary.gsTranslate(oClientInfo, "Variantendefinition ist nicht korrekt"), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                 return false;
                             }
                         }
@@ -1327,7 +1327,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             }
             catch (Exception exc)
             {
-                oClientInfo.oErrors.bAdd(10010, Dictionary.gsTranslate(oClientInfo, "Fehler bei Variantenprüfung (" + sFunction + ")- ") + exc.Message, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfError);
+                oClientInfo.oErrors.bAdd(10010, Dictionary.gsTranslate(oClientInfo, "Fehler bei Variantenprüfung (" + sFunction + ")- ") + exc.Message, Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 oClientInfo.LogSysEvent("Fehler bei Variantenprüfung - " + exc.Message);
                 return false;
             }

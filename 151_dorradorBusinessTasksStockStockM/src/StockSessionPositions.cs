@@ -164,7 +164,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 					sClause,
 					"",
 					sSort.bIsNullOrEmpty() ? "PosID" : sSort,
-					Sys.Data.PublicEnums.wfEnumDataSources.wf_enmDB //Immer aus der Anwendungsdatenbank!
+					Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData //Immer aus der Anwendungsdatenbank!
 					);
 
 				while (!rsData.EOF)
@@ -199,7 +199,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 					oItem.oProperties.set_Prop("SessionID", lSessionID);
 					if (oItem.oProperties.get_lProp("PosState", 0) == -1 && oItem.oProperties.get_lProp("PosID", 0) > 0)
 					{
-						Int32 lPosState = DataMethods.glGetDBValue(oClientInfo, "PosState", "tdStockSessionPos", "PosID=" + oItem.oProperties.get_lProp("PosID", 0).ToString(), -1, Sys.Data.PublicEnums.wfEnumDataSources.wf_enmDB);  //Immer in der Anwendungs-DB suchen
+						Int32 lPosState = DataMethods.glGetDBValue(oClientInfo, "PosState", "tdStockSessionPos", "PosID=" + oItem.oProperties.get_lProp("PosID", 0).ToString(), -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);  //Immer in der Anwendungs-DB suchen
 						if (lPosState != -1) oItem.oProperties.set_Prop("PosState", lPosState);
 					}
 

@@ -223,7 +223,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     "tdStockSerialNumbers.StockWarehouseID",
                     "tdStockSerialNumbers    inner join tdStockWarehouses        inner join tdStockMain        on tdStockMain.StockMainID = tdStockWarehouses.StockMainID   on tdStockWarehouses.StockWarehouseID = tdStockSerialNumbers.StockWarehouseID",
                     "ProductID=" + oStockInfo.lCurrentProductID.ToString() + "and identgroup=" + oStockInfoIdentGroup.lIdentGroup.ToString(),
-                    0, PublicEnums.wfEnumDataSources.wfDSourceNormal);
+                    0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 
                     // A lookup that finds no row leaves the stock location at 0, so the group is
                     // not added here.
@@ -243,7 +243,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             try
             {
                 Recordset rs = DataMethods.grsGetDBRecordset(oStockInfo.oClientInfo,
-                "*","tdStockSerialNumbers", "StockWarehouseID=" + oStockInfoWarehouse.lStockWarehouseID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDSourceNormal); 
+                "*","tdStockSerialNumbers", "StockWarehouseID=" + oStockInfoWarehouse.lStockWarehouseID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData); 
 
                 while (!rs.EOF)
                 {
@@ -260,7 +260,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             {
                 oStockInfo.oClientInfo.oErrors.bAdd((int)StockErrors.StockSyntaxError,
                 "Syntax Error", "MovementIdentGroup.bLoad",
-                PublicEnums.wfEnumErrorTypes.wfGlobalError, 0);
+                PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
@@ -305,7 +305,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             {
                 oStockInfo.oClientInfo.oErrors.bAdd((int)StockErrors.StockSyntaxError,
                 "Syntax Error", "MovementIdentGroup.moGetNewStockInfoIdentGroup",
-                PublicEnums.wfEnumErrorTypes.wfGlobalError, 0);
+                PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return null;
 
             }

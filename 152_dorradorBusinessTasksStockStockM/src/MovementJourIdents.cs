@@ -100,7 +100,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 "*", 
                 "tdStockJournalSerialNumbers", 
                 sWhere, "", "",
-                   PublicEnums.wfEnumDataSources.wfDSourceNormal);
+                   PublicEnums.wfEnumDataSources.wfDataSourceData);
                 
                 while (!rs.EOF)
                 {
@@ -121,7 +121,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             catch
             {
                 oStockInfo.oClientInfo.oErrors.bAdd((int)StockErrors.StockSyntaxError, "SQL Error" + sWhere,
-                    "MovementJourIdents.bInit", PublicEnums.wfEnumErrorTypes.wfGlobalError, 0);
+                    "MovementJourIdents.bInit", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }
@@ -173,7 +173,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 "tdStockSerialNumbers.StockWarehouseID",
                 "tdStockSerialNumbers    inner join tdStockWarehouses        inner join tdStockMain        on tdStockMain.StockMainID = tdStockWarehouses.StockMainID   on tdStockWarehouses.StockWarehouseID = tdStockSerialNumbers.StockWarehouseID",
                 "ProductID=" + oStockInfo.lCurrentProductID.ToString() + "and identgroup=" + oTemp.lIdentGroup.ToString(),
-                0, PublicEnums.wfEnumDataSources.wfDSourceNormal);
+                0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
                 return oStockInfoIdentGroup;

@@ -177,7 +177,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 "*",
                 "tdStockJournalMain",
                 sWhere, "", sOrderBy,
-                    PublicEnums.wfEnumDataSources.wfDSourceNormal);
+                    PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
                 while (!rs.EOF)
@@ -206,7 +206,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             catch
             {
                 oStockInfo.oClientInfo.oErrors.bAdd((int)StockErrors.StockSyntaxError, "SQL Error" + sWhere,
-                    "MovementJourMain.mbLoadJournalMain", PublicEnums.wfEnumErrorTypes.wfGlobalError, 0);
+                    "MovementJourMain.mbLoadJournalMain", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 

@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 "tdStockJournalWarehouse.*,Blocked", 
                 "tdStockJournalWarehouse inner join tdWarehouses on tdStockJournalWarehouse.Warehouseid = tdWarehouses.WarehouseID inner join tdwarehousetypes on tdWarehouses.warehousetype = tdwarehousetypes.warehousetypeid",
                 sWhere, "", "",
-                   PublicEnums.wfEnumDataSources.wfDSourceNormal);
+                   PublicEnums.wfEnumDataSources.wfDataSourceData);
                 
                 while (!rs.EOF)
                 {
@@ -58,7 +58,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             catch
             {
                 oStockInfo.oClientInfo.oErrors.bAdd((int)StockErrors.StockSyntaxError, "SQL Error" + sWhere,
-                   "MovementJourWarehouse.bInit", PublicEnums.wfEnumErrorTypes.wfGlobalError, 0);
+                   "MovementJourWarehouse.bInit", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }

@@ -120,14 +120,14 @@ namespace dorrador.BusinessTasks.Stock.StockMovement {
                             oStockInfo.SetAskForNegative();
                             if (oStockInfo.bAskForNegativeStock) {
                                 sMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Der Artikel $1$ (ID:$2$) würde einen negativen Bestand erhalten. Soll die Bewegung trotzdem durchgeführt werden?");
-                                sMessage = StringFunctions.Replace(sMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfEnumDataSources.wfUserDBData), true);
+                                sMessage = StringFunctions.Replace(sMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfEnumDataSources.wfDataSourceData), true);
                                 sMessage = StringFunctions.Replace(sMessage, "$2$", oStockInfo.lCurrentProductID, true);
-                                oStockInfo.oClientInfo.oErrors.bAdd(5001, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfQuestionError);
+                                oStockInfo.oClientInfo.oErrors.bAdd(5001, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfErrorTypeError);
                             } else {
                                 sMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Negativer Bestand ist nicht zulässig Artikel $1$ (ID:$2$)");
-                                sMessage = StringFunctions.Replace(sMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfEnumDataSources.wfUserDBData), true);
+                                sMessage = StringFunctions.Replace(sMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfEnumDataSources.wfDataSourceData), true);
                                 sMessage = StringFunctions.Replace(sMessage, "$2$", oStockInfo.lCurrentProductID, true);
-                                oStockInfo.oClientInfo.oErrors.bAdd(1001, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfMajorError);
+                                oStockInfo.oClientInfo.oErrors.bAdd(1001, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfErrorTypeError);
                                 return false;
                             }
                         }
@@ -139,17 +139,17 @@ namespace dorrador.BusinessTasks.Stock.StockMovement {
                             oStockInfo.SetAskForNegative();
                             if (oStockInfo.bAskForNegativeStock) {
                                 sMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Der Artikel $1$ (ID:$2$) würde einen negativen Bestand erhalten. Soll die Bewegung trotzdem durchgeführt werden?");
-                                sMessage = StringFunctions.Replace(sMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfEnumDataSources.wfUserDBData), true);
+                                sMessage = StringFunctions.Replace(sMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfEnumDataSources.wfDataSourceData), true);
                                 sMessage = StringFunctions.Replace(sMessage, "$2$", oStockInfo.lCurrentProductID, true);
-                                oStockInfo.oClientInfo.oErrors.bAdd(5002, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfQuestionError);
+                                oStockInfo.oClientInfo.oErrors.bAdd(5002, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfErrorTypeError);
                             } else {
                                 sMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Nicht genügend freier Bestand Artikel $1$ - Lager $3a$ (Menge: $4$)");
-                                sMessage = StringFunctions.Replace(sMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfEnumDataSources.wfUserDBData), true);
+                                sMessage = StringFunctions.Replace(sMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfEnumDataSources.wfDataSourceData), true);
                                 sMessage = StringFunctions.Replace(sMessage, "$2$", oStockInfo.lCurrentProductID, true);
                                 sMessage = StringFunctions.Replace(sMessage, "$3$", oStockInfo.lCurrentWarehouse, true);
-                                sMessage = StringFunctions.Replace(sMessage, "$3a$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + oStockInfo.lCurrentWarehouse.ToString(), "", wfEnumDataSources.wfUserDBData), true);
+                                sMessage = StringFunctions.Replace(sMessage, "$3a$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + oStockInfo.lCurrentWarehouse.ToString(), "", wfEnumDataSources.wfDataSourceData), true);
                                 sMessage = StringFunctions.Replace(sMessage, "$4$", DataTypeFunctions.gsCStr(cQuantityDiff), true);
-                                oStockInfo.oClientInfo.oErrors.bAdd(1002, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfMajorError);
+                                oStockInfo.oClientInfo.oErrors.bAdd(1002, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfErrorTypeError);
                                 return false;
                             }
                         }
@@ -184,7 +184,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement {
                     // stock; anything else means the negative stock could not be created, and the
                     // movement fails.
                     if (oStockInfoMain.cQuantityRemoved != oStockInfoMain.cQuantityToRemove) {
-                        oStockInfo.oClientInfo.oErrors.bAdd(1100, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Es kann kein gültiger negativer Bestand angelegt werden."), Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfMajorError);
+                        oStockInfo.oClientInfo.oErrors.bAdd(1100, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Es kann kein gültiger negativer Bestand angelegt werden."), Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
 
@@ -239,7 +239,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement {
 
           // The procedure number selects a cached entry "assembly.name"; both parts are used to
           // create the valuation object, so a value without a dot fails at asProcedure[1].
-          lProcedure = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "StockWithDrawalProcedure", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), 0, wfEnumDataSources.wfUserDBData);
+          lProcedure = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "StockWithDrawalProcedure", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), 0, wfEnumDataSources.wfDataSourceData);
           //Prozedur zur Abbuchung vornehmen
           sProcedure = oStockInfo.oClientInfo.oSessionCache.gsGetValue("Stock", "WithDrawalType", "StockWithDrawalFunction" + lProcedure.ToString(), "0");
           asProcedure = StringFunctions.Split(sProcedure, ".");
@@ -311,7 +311,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement {
                                                                             " on tdStockReservationPosAssignments.ReservationPosAssignID = tdStockReservationAssignStocks.ReservationPosAssignID" +
                                                                             " inner join tdStockWarehouses " +
                                                                             " on tdStockWarehouses.StockWarehouseID = tdStockReservationAssignStocks.StockwarehouseID", "ReservationPosID=" + oStockInfo.lNewReservationPosID.ToString(), "",
-                                                                            "", wfEnumDataSources.wfUserDBData);
+                                                                            "", wfEnumDataSources.wfDataSourceData);
             while ( ! rs.EOF) {
                 if (sb.sString.bIsNotNullOrEmpty()) {
                     sb.bAppend(";");
@@ -519,7 +519,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement {
                                                               "tdStockWarehouses.StockMainID = tdStockMain.StockMainID " +
                                                               " AND WarehouseID = " + lWarehouseID.ToString() +
                                                               " AND ProductID = " + lProductID.ToString() +
-                                                              " AND WarehouseQuantity < 0", "tdStockWarehouses.StockMainID,ProductID", "", wfEnumDataSources.wfUserDBData);
+                                                              " AND WarehouseQuantity < 0", "tdStockWarehouses.StockMainID,ProductID", "", wfEnumDataSources.wfDataSourceData);
                 while ( ! oRecordset.EOF) {
                     if (sReturn.bIsNotNullOrEmpty()) {
                         sReturn += ";";
@@ -654,7 +654,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement {
             StockInfoMain oStockInfoMain;
 
             try {
-                oRecordsetStock = DataMethods.grsGetDBRecordset(oStockInfo.oClientInfo, "Quantity", "tdStockMain", "StockMainID=" + oStockInfoJourMain.lStockMainID.ToString(), "", "", wfEnumDataSources.wfUserDBData);
+                oRecordsetStock = DataMethods.grsGetDBRecordset(oStockInfo.oClientInfo, "Quantity", "tdStockMain", "StockMainID=" + oStockInfoJourMain.lStockMainID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
                 //Initialisierung DB-Bestand (vorher)
                 oStockInfoMain = new StockInfoMain();
                 if ( ! oRecordsetStock.EOF) {
@@ -742,7 +742,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement {
             int n, lWarehouseID;
             try {
                 strSql = "StockMainID = " + lStockMainID.ToString();
-                oRecordset = DataMethods.grsGetDBRecordset(oStockInfo.oClientInfo, "*", "tdStockMain", strSql, "", "", wfEnumDataSources.wfUserDBData);
+                oRecordset = DataMethods.grsGetDBRecordset(oStockInfo.oClientInfo, "*", "tdStockMain", strSql, "", "", wfEnumDataSources.wfDataSourceData);
 
                 oStockInfoMain = new StockInfoMain();
                 oStockInfoMain.cPrice = oRecordset.get_Fields("Price").cValue;
@@ -800,17 +800,17 @@ namespace dorrador.BusinessTasks.Stock.StockMovement {
 
             //Prüfen, ob ein Behälter angegeben wurde
             if (lWarehouseDevice ==  0) {
-                oStockInfo.oClientInfo.oErrors.bAdd(6000, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagermittel konnte nicht gefunden werden."), Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfMajorError);
+                oStockInfo.oClientInfo.oErrors.bAdd(6000, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagermittel konnte nicht gefunden werden."), Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
             // A device may not be booked onto itself as source or target.
             if (lWarehouseDevice ==  oStockInfo.lNewTargetWarehouseID || lWarehouseDevice ==  oStockInfo.lNewSourceWarehouseID) {
-                oStockInfo.oClientInfo.oErrors.bAdd(6001, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Ein Lagermittel kann nicht auf sich selbst gebucht werden."), Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfMajorError);
+                oStockInfo.oClientInfo.oErrors.bAdd(6001, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Ein Lagermittel kann nicht auf sich selbst gebucht werden."), Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
 
 
-            lMainParentWarehouse = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + lParentWarehouseID.ToString(), 0, wfEnumDataSources.wfUserDBData);
+            lMainParentWarehouse = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + lParentWarehouseID.ToString(), 0, wfEnumDataSources.wfDataSourceData);
             // A parent without MainParentID is itself the top level, so it becomes the device's
             // main parent.
             if (lMainParentWarehouse ==  0) {

@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 oStockInfo.oClientInfo.oErrors.bAdd(1,
                                                     "Syntax Error",
                                                     "MovementWarehouse.bInitMain",
-                                                    Data.PublicEnums.wfEnumErrorTypes.wfError);
+                                                    Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
         }
@@ -155,7 +155,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 oStockInfo.oClientInfo.oErrors.bAdd(1,
                                                     "Syntax Error",
                                                     "MovementWarehouse.bInitMain",
-                                                    Data.PublicEnums.wfEnumErrorTypes.wfError);
+                                                    Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
         }
@@ -189,7 +189,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 oStockInfo.oClientInfo.oErrors.bAdd(1,
                                                     "Syntax Error",
                                                     "MovementWarehouse.bAddNewWarehouse",
-                                                    Data.PublicEnums.wfEnumErrorTypes.wfError);
+                                                    Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
         }
@@ -416,7 +416,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 oStockInfo.oClientInfo.oErrors.bAdd(1,
                                                     "Syntax Error",
                                                     "MovementWarehouse.bExecute",
-                                                    Data.PublicEnums.wfEnumErrorTypes.wfError);
+                                                    Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
         }
@@ -451,7 +451,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 oStockInfo.oClientInfo.oErrors.bAdd(1,
                                                     "Syntax Error",
                                                     "MovementWarehouse.bRemoveNegative",
-                                                    Data.PublicEnums.wfEnumErrorTypes.wfError);
+                                                    Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
         }
@@ -486,7 +486,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                                                    sWhere,
                                                    "",
                                                    "",
-                                                   Data.PublicEnums.wfEnumDataSources.wfSourceMain);
+                                                   Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rs.EOF)
                 {
                     bool warehouseDivisionAllowed;
@@ -515,7 +515,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                                 " on tdWarehouses.MainParentID = wd2.WarehouseID and wd2.DivisionID=" + divisionNr.ToString(),
                                 " (not wd1.DivisionID is null or not wd2.DivisionID is null)" +
                                 "  and tdWarehouses.WarehouseID =" + rs.get_Fields("WarehouseID").lValue.ToString(),
-                                Data.PublicEnums.wfEnumDataSources.wfSourceMain);
+                                Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         oStockInfo.oClientInfo.oSessionCache.gbSetValue("Stock", "WarehouseDivisionAllowed",
                             rs.get_Fields("WarehouseID").sValue, warehouseDivisionAllowed);
@@ -564,7 +564,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                                     "inner join tdStockReservationPositions on tdStockReservationPositions.ReservationPosID = tdStockReservationPosAssignments.ReservationPosID ",
                                     "StockWarehouseID=" + oWarehouse.lStockWarehouseID.ToString() + " AND tdStockReservationPositions.IsCompleted=0",
                                     Decimal.Zero,
-                                    Data.PublicEnums.wfEnumDataSources.wfSourceMain);
+                                    Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                                 oWarehouse.cWarehouseQuantity = oWarehouse.cWarehouseQuantity - reservationValue;
                                 if (oStockInfo.lNewReservationPosID != 0)
                                 {
@@ -575,7 +575,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                                         "inner join tdStockReservationPositions on tdStockReservationPositions.ReservationPosID = tdStockReservationPosAssignments.ReservationPosID ",
                                         "StockWarehouseID=" + oWarehouse.lStockWarehouseID.ToString() + " AND tdStockReservationPositions.ReservationPosID=" + oStockInfo.lNewReservationPosID.ToString() + " AND tdStockReservationPositions.IsCompleted=0",
                                         Decimal.Zero,
-                                        Data.PublicEnums.wfEnumDataSources.wfSourceMain);
+                                        Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                                     oWarehouse.cReservationQuantity = reservationValue;
                                     oWarehouse.cWarehouseQuantity = oWarehouse.cWarehouseQuantity + reservationValue;
 
@@ -592,7 +592,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 oStockInfo.oClientInfo.oErrors.bAdd(1,
                                                     "Syntax Error",
                                                     "MovementWarehouse.mbLoadWarehouse",
-                                                    Data.PublicEnums.wfEnumErrorTypes.wfError);
+                                                    Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
         }
@@ -618,7 +618,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                             "inner join tdStockReservationPositions on tdStockReservationPositions.ReservationPosID = tdStockReservationPosAssignments.ReservationPosID ",
                             "StockWarehouseID=" + oWH.lStockWarehouseID.ToString() + " AND tdStockReservationPositions.IsCompleted=0",
                             Decimal.Zero,
-                            Data.PublicEnums.wfEnumDataSources.wfSourceMain);
+                            Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                        oWarehouse.cWarehouseQuantity = oWarehouse.cWarehouseQuantity - reservedValue;
                 
                        if (oStockInfo.lNewReservationPosID != 0)
@@ -630,7 +630,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                                "inner join tdStockReservationPositions on tdStockReservationPositions.ReservationPosID = tdStockReservationPosAssignments.ReservationPosID ",
                                "StockWarehouseID=" + oWH.lStockWarehouseID.ToString() + " AND tdStockReservationPositions.ReservationPosID=" + oStockInfo.lNewReservationPosID.ToString() + " AND tdStockReservationPositions.IsCompleted=0",
                                Decimal.Zero,
-                               Data.PublicEnums.wfEnumDataSources.wfSourceMain);
+                               Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                            oWH.cReservationQuantity = reservedValue;
                            oWarehouse.cWarehouseQuantity = oWarehouse.cWarehouseQuantity + reservedValue;
                        }
@@ -642,7 +642,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 oStockInfo.oClientInfo.oErrors.bAdd(1,
                                                     "Syntax Error",
                                                     "MovementWarehouse.moGetNewStockInfoWarehouse",
-                                                    Data.PublicEnums.wfEnumErrorTypes.wfError);
+                                                    Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return null;
             }
 
@@ -659,14 +659,14 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                         "tdWarehouses inner join tdwarehousetypes on tdWarehouses.warehousetype = tdwarehousetypes.warehousetypeid",
                         "tdWarehouses.WarehouseID=" + oStockInfo.lCurrentWarehouse.ToString(),
                         0,
-                        Data.PublicEnums.wfEnumDataSources.wfSourceMain) == -1)
+                        Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == -1)
                 {
                     oStockInfo.oClientInfo.oErrors.bAdd(1060,
                                                         Dictionary.gsTranslate(oStockInfo.oClientInfo,
                                                                                "Das Sperrlager kann nicht verwendet werden."),
                                                         Dictionary.gsTranslate(oStockInfo.oClientInfo,
                                                                                "Lagerautomat"),
-                                                        Data.PublicEnums.wfEnumErrorTypes.wfInformation);
+                                                        Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return null;
                 }
                 StockInfoWarehouse oWarehouse = oWH;
@@ -685,7 +685,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 oStockInfo.oClientInfo.oErrors.bAdd(1,
                                                     "Syntax Error",
                                                     "MovementWarehouse.moGetNewStockInfoWarehouseFromStockInfo",
-                                                    Data.PublicEnums.wfEnumErrorTypes.wfError);
+                                                    Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return null;
             }
         }
@@ -716,7 +716,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                         + " on tdWarehouses.warehousetype = tdwarehousetypes.warehousetypeid",
                         "tdWarehouses.WarehouseID=" + oStockInfoJourWhouse.lWarehouseID.ToString(),
                         0,
-                        Data.PublicEnums.wfEnumDataSources.wfSourceMain));
+                        Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 
                 return oWH;
             }
@@ -725,7 +725,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 oStockInfo.oClientInfo.oErrors.bAdd(1,
                                                     "Syntax Error",
                                                     "MovementWarehouse.moGetNewStockInfoWarehouseFromJournalWarehouse",
-                                                    Data.PublicEnums.wfEnumErrorTypes.wfError);
+                                                    Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return null;
             }
         }

@@ -186,7 +186,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "MainWarehouse, DivisionNr", "tdProductStockInfo", "ProductID=" +
                                                                  oStockInfo.lOldProductID.ToString() + " AND not MainWarehouse is null " +
                                                                  " AND (DivisionNr=0 or DivisionNr=" + lDivisionNr.ToString() + ") AND VariantID=0",
-                                                                 "", "DivisionNr", Sys.Data.PublicEnums.wfEnumDataSources.wfBackendSectCache);
+                                                                 "", "DivisionNr", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // Rows are ordered by DivisionNr, so a row for the client's own division comes
                 // after the division-0 row. When both exist, the second read overwrites the first
                 // and the division-specific main warehouse wins.
@@ -207,7 +207,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 {
                     oStockInfo.oClientInfo.oErrors.bAdd(1070,
                         Dictionary.gsTranslate(oStockInfo.oClientInfo, "Das Hauptlager für den Artikel hat in der ursprünglichen Lagerbewegung gefehlt."),
-                        Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), Sys.Data.PublicEnums.wfEnumErrorTypes.wfWarning);
+                        Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning);
                     return false;
                 }
             }
@@ -748,7 +748,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                         // Fehler beim zurückhalten des Bestands
                         oStockInfo.oClientInfo.oErrors.bAdd(1050,
                             Dictionary.gsTranslate(oStockInfo.oClientInfo, "Es konnten nicht alle Bestände im Rahmen dieser Änderung zurück gesetzt werden."),
-                            Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), Sys.Data.PublicEnums.wfEnumErrorTypes.wfWarning);
+                            Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning);
                         return false;
                     }
 
@@ -894,7 +894,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 else
                 {
                     lNewMainParent = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" +
-                            oStockInfo.lNewSourceWarehouseID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBackendSectCache);
+                            oStockInfo.lNewSourceWarehouseID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     oStockInfo.oClientInfo.oSessionCache.gbSetValue("Stock", "MainParentID", oStockInfo.lNewSourceWarehouseID + "", lNewMainParent);
                 }
                 // A MainParentID of 0 means the warehouse is its own top level, so its own
@@ -916,7 +916,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 else
                 {
                     lNewMainParent = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "MainParentID", "tdWarehouses",
-                        "WarehouseID=" + oStockInfo.lNewTargetWarehouseID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfBackendSectCache);
+                        "WarehouseID=" + oStockInfo.lNewTargetWarehouseID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     oStockInfo.oClientInfo.oSessionCache.gbSetValue("Stock", "MainParentID", oStockInfo.lNewTargetWarehouseID + "", lNewMainParent);
                 }
                 if (lNewMainParent == 0) lNewMainParent = oStockInfo.lNewTargetWarehouseID;
@@ -1023,7 +1023,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                         sNumber = StringFunctions.Replace(sNumber, "$3$", oStockInfoMain.lStockMainID);
 
                         oStockInfo.oClientInfo.oErrors.bAdd(1300, sNumber,
-                            Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), Sys.Data.PublicEnums.wfEnumErrorTypes.wfWarning);
+                            Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning);
                         return false;
                     }
                 }
@@ -1049,7 +1049,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                         sNumber = StringFunctions.Replace(sNumber, "$3$", oStockInfoJourMain.lJournalMainID);
 
                         oStockInfo.oClientInfo.oErrors.bAdd(1301, sNumber,
-                            Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), Sys.Data.PublicEnums.wfEnumErrorTypes.wfWarning);
+                            Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning);
                         return false;
                     }
 
@@ -1088,7 +1088,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                             sNumber = StringFunctions.Replace(sNumber, "$3$", oStockInfoJourMain.lJournalMainID);
 
                             oStockInfo.oClientInfo.oErrors.bAdd(1302, sNumber,
-                            Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), Sys.Data.PublicEnums.wfEnumErrorTypes.wfWarning);
+                            Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning);
                             return false;
                         }
                     }

@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     if (!bSkipAdd)
                     {
                         //Ist die Ident-Nr überhaupt schon auf einem Lager eingebucht? Dann darf sie woanders nicht nochmal eingebucht werden
-                        rs = DataMethods.grsGetDBRecordset(oStockInfo.oClientInfo, "SerialNumber,WarehouseDesc", "tdStockSerialNumbers As ssn    inner join tdStockWarehouses as sw        inner join tdStockMain as sm        on sm.StockMainID = sw.StockMainID    on ssn.StockWarehouseID = sw.StockWarehouseID    inner join tdSerialNumbers as sn    on sn.IdentGroup = ssn.IdentGroup        and sn.ProductID=sm.ProductID    inner join tdWarehouses as w    on w.warehouseID = sw.WarehouseID", "sm.ProductID = " + oStockInfo.lCurrentProductID.ToString() + " and ssn.IdentGroup=" + lIdentGroupCurrent.lIdentGroup.ToString(), "", "", wfSysData.PublicEnums.wfEnumDataSources.wfDBAll);
+                        rs = DataMethods.grsGetDBRecordset(oStockInfo.oClientInfo, "SerialNumber,WarehouseDesc", "tdStockSerialNumbers As ssn    inner join tdStockWarehouses as sw        inner join tdStockMain as sm        on sm.StockMainID = sw.StockMainID    on ssn.StockWarehouseID = sw.StockWarehouseID    inner join tdSerialNumbers as sn    on sn.IdentGroup = ssn.IdentGroup        and sn.ProductID=sm.ProductID    inner join tdWarehouses as w    on w.warehouseID = sw.WarehouseID", "sm.ProductID = " + oStockInfo.lCurrentProductID.ToString() + " and ssn.IdentGroup=" + lIdentGroupCurrent.lIdentGroup.ToString(), "", "", wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         // An empty result means the serial number is on no warehouse for this
                         // product. A warehouse change is let through even when a row exists,
                         // because the old booking is replaced.
@@ -62,10 +62,10 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                                 if (lIdentGroupCurrent.lStockWarehouseIDAddLoad != lIdentGroupCurrent.lStockWarehouseIDStock)
                                 {
                                     sMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Die Lagerbuchung des Artikels $1$ (ID:$2$) kann nicht geandert werden, da sich die Seriennummer (ID:$3$) nicht mehr auf dem Ziellager befindet.");
-                                    sMessage = sMessage.Replace("$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfSysData.PublicEnums.wfEnumDataSources.wfDBAll));
+                                    sMessage = sMessage.Replace("$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceData));
                                     sMessage = sMessage.Replace("$2$", oStockInfo.lCurrentProductID.ToString());
                                     sMessage = sMessage.Replace("$3$", lIdentGroupCurrent.lIdentGroup.ToString());
-                                    oStockInfo.oClientInfo.oErrors.bAdd(1201, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.ERROR_Message, 0);
+                                    oStockInfo.oClientInfo.oErrors.bAdd(1201, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                                     return false;
                                 }
                             }
@@ -75,9 +75,9 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                             if (!mbAddIdentGroup(oStockInfo, oStockInfoIdentGroup))
                             {
                                 sMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Dem Artikel $1$ (ID:$2$) soll eine Seriennummer zugebucht werden, die schon auf Lager einen anderen Lager zugebucht ist.");
-                                sMessage = sMessage.Replace("$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfSysData.PublicEnums.wfEnumDataSources.wfDBAll));
+                                sMessage = sMessage.Replace("$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceData));
                                 sMessage = sMessage.Replace("$2$", oStockInfo.lCurrentProductID.ToString());
-                                oStockInfo.oClientInfo.oErrors.bAdd(1201, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.ERROR_Message, 0);
+                                oStockInfo.oClientInfo.oErrors.bAdd(1201, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                                 return false;
                             }
                         }
@@ -87,11 +87,11 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                             // The first row found supplies the warehouse and the serial number for
                             // error 1200.
                             sMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Dem Artikel $1$ (ID:$2$) soll eine Seriennummer $3$ zugebucht werden, die schon auf Lager $4$ zugebucht ist.");
-                            sMessage = sMessage.Replace("$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfSysData.PublicEnums.wfEnumDataSources.wfDBAll));
+                            sMessage = sMessage.Replace("$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), "", wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceData));
                             sMessage = sMessage.Replace("$2$", oStockInfo.lCurrentProductID.ToString());
                             sMessage = sMessage.Replace("$4$", rs.get_Fields("WarehouseDesc").sValue);
                             sMessage = sMessage.Replace("$3$", rs.get_Fields("SerialNumber").sValue);
-                            oStockInfo.oClientInfo.oErrors.bAdd(1200, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.ERROR_Message, 0);
+                            oStockInfo.oClientInfo.oErrors.bAdd(1200, sMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                             return false;
                         }
                     }
@@ -130,7 +130,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             catch
             {
                 // sSQL is never assigned in this method, so the logged text carries no statement.
-                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSQL, @"StockWarehouse.bSave", wfSysData.PublicEnums.wfEnumErrorTypes.ERROR_SQL, 0);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSQL, @"StockWarehouse.bSave", wfSysData.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }
@@ -154,7 +154,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     // on would duplicate the row, so error 2001 is added instead.
                     if (oStockInfoIdentGroup.lStockWarehouseIDRemove == oStockInfoIdentGroup.lStockWarehouseIDStock)
                     {
-                        oStockInfo.oClientInfo.oErrors.bAdd(2001, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Eine Seriennummer konnte nicht zugebucht werden. (ID:") + oStockInfoIdentGroup.lIdentGroup.ToString() + @")", Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.ERROR_Message, 0);
+                        oStockInfo.oClientInfo.oErrors.bAdd(2001, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Eine Seriennummer konnte nicht zugebucht werden. (ID:") + oStockInfoIdentGroup.lIdentGroup.ToString() + @")", Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         return false;
                     }
                 }
@@ -168,13 +168,13 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 else
                 {
                     oStockInfoIdentGroup.bAdded = false;
-                    oStockInfo.oClientInfo.oErrors.bAdd(2000, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Eine Seriennummer konnte nicht zugebucht werden. (ID:") + oStockInfoIdentGroup.lIdentGroup.ToString() + @")", Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.ERROR_Message, 0);
+                    oStockInfo.oClientInfo.oErrors.bAdd(2000, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Eine Seriennummer konnte nicht zugebucht werden. (ID:") + oStockInfoIdentGroup.lIdentGroup.ToString() + @")", Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 }
                 return oStockInfoIdentGroup.bAdded;
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSQL, @"StockIdentGroup.mbAddIdentGroup", wfSysData.PublicEnums.wfEnumErrorTypes.ERROR_SQL, 0);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSQL, @"StockIdentGroup.mbAddIdentGroup", wfSysData.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }
@@ -204,13 +204,13 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 else
                 {
                     oStockInfoIdentGroup.bRemoved = false;
-                    oStockInfo.oClientInfo.oErrors.bAdd(2000, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Eine Seriennummer konnte nicht abgebucht werden. (ID:") + oStockInfoIdentGroup.lIdentGroup.ToString() + @")", Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.ERROR_Message, 0);
+                    oStockInfo.oClientInfo.oErrors.bAdd(2000, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Eine Seriennummer konnte nicht abgebucht werden. (ID:") + oStockInfoIdentGroup.lIdentGroup.ToString() + @")", Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 }
                 return oStockInfoIdentGroup.bRemoved;
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSQL, @"StockIdentGroup.mbRemoveIdentGroup", wfSysData.PublicEnums.wfEnumErrorTypes.ERROR_SQL, 0);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSQL, @"StockIdentGroup.mbRemoveIdentGroup", wfSysData.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }

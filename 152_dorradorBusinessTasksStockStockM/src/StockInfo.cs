@@ -109,8 +109,8 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
         public bool bAllowNegative(int lWarehouseID)
         {
             // A missing row reads as 0 and is cast to the enum as it stands.
-            PublicEnums.wfEnumStockAllowNegativeType lAllowNegativeProduct = (PublicEnums.wfEnumStockAllowNegativeType)wfSysData.DataMethods.glGetDBValue(this.oClientInfo, "AllowNegative", "tdProducts as p", "p.ProductID=" + this.lCurrentProductID.ToString(), 0, wfSysData.PublicEnums.wfEnumDataSources.wfDBAll);
-            PublicEnums.wfEnumStockAllowNegativeType lAllowNegativeWarehouse = (PublicEnums.wfEnumStockAllowNegativeType)wfSysData.DataMethods.glGetDBValue(this.oClientInfo, "AllowNegative", "tdWarehouses as w", "WarehouseID=" + lWarehouseID.ToString(), 0, wfSysData.PublicEnums.wfEnumDataSources.wfDBAll);
+            PublicEnums.wfEnumStockAllowNegativeType lAllowNegativeProduct = (PublicEnums.wfEnumStockAllowNegativeType)wfSysData.DataMethods.glGetDBValue(this.oClientInfo, "AllowNegative", "tdProducts as p", "p.ProductID=" + this.lCurrentProductID.ToString(), 0, wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            PublicEnums.wfEnumStockAllowNegativeType lAllowNegativeWarehouse = (PublicEnums.wfEnumStockAllowNegativeType)wfSysData.DataMethods.glGetDBValue(this.oClientInfo, "AllowNegative", "tdWarehouses as w", "WarehouseID=" + lWarehouseID.ToString(), 0, wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lAllowNegativeProduct == PublicEnums.wfEnumStockAllowNegativeType.wfStockAllowNegativeTypeNo || lAllowNegativeWarehouse == PublicEnums.wfEnumStockAllowNegativeType.wfStockAllowNegativeTypeNo)
             {
                 return false;

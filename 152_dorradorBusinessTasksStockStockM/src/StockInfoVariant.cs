@@ -53,13 +53,13 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     int lReservation = wfSysData.DataMethods.glGetDBValue(ostockinfo.oClientInfo, "rpa.ReservationPosID", "tdStockReservationPosAssignIdents rpi " +
                     " inner join tdStockReservationPosAssignments rpa on rpi.ReservationPosAssignID = rpa.ReservationPosAssignID" +
                     " inner join tdStockReservationPositions rp on rpa.ReservationPosID = rp.ReservationPosID",
-                    "rpi.IdentGroupID=" + wfSysTools.DataTypeFunctions.glCInt(lIdentsArr[nID]).ToString() + " AND rp.ProductID=" + lProductIDLoad.ToString(), 0, wfSysData.PublicEnums.wfEnumDataSources.wfDBAll);
+                    "rpi.IdentGroupID=" + wfSysTools.DataTypeFunctions.glCInt(lIdentsArr[nID]).ToString() + " AND rp.ProductID=" + lProductIDLoad.ToString(), 0, wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (ostockinfo.lNewReservationPosID != lReservation && lReservation != 0)
                     {
                         string sMessage = wfSysMain.Dictionary.gsTranslate(ostockinfo.oClientInfo, "Die Seriennummer (ID:$2$) kann nicht entnommen werden, da sie reserviert ($1$) wurde.");
-                        sMessage = sMessage.Replace("$1$", wfSysData.DataMethods.gsGetDBValue(ostockinfo.oClientInfo, "ReservationPosNumber", "tdStockReservationPositions", "ReservationPosID=" + lReservation.ToString(), "", wfSysData.PublicEnums.wfEnumDataSources.wfDBAll));
+                        sMessage = sMessage.Replace("$1$", wfSysData.DataMethods.gsGetDBValue(ostockinfo.oClientInfo, "ReservationPosNumber", "tdStockReservationPositions", "ReservationPosID=" + lReservation.ToString(), "", wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceData));
                         sMessage = sMessage.Replace("$2$", lIdentsArr[nID]);
-                        ostockinfo.oClientInfo.oErrors.bAdd(7000, sMessage, wfSysMain.Dictionary.gsTranslate(ostockinfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.ERROR_Message, 0);
+                        ostockinfo.oClientInfo.oErrors.bAdd(7000, sMessage, wfSysMain.Dictionary.gsTranslate(ostockinfo.oClientInfo, "Lagerautomat"), wfSysData.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         return false;
                     }
                 }

@@ -111,7 +111,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             {
                 // The logged statement is whichever SQL was built last, which may be empty if the
                 // failure happened in a glDBUpdate call.
-                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql, "StockJourIdents.bSave", PublicEnums.wfEnumErrorTypes.wfErrorDataSource, 0);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql, "StockJourIdents.bSave", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }

@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql, "StockMain.bSave", PublicEnums.wfEnumErrorTypes.wfErrorDataSource, 0);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql, "StockMain.bSave", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }
@@ -113,7 +113,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql + "-" + sWhere, "StockMain.bUpdate", PublicEnums.wfEnumErrorTypes.wfErrorDataSource, 0);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql + "-" + sWhere, "StockMain.bUpdate", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }
@@ -129,7 +129,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error", "StockJourMain.bRemoveEmptyEntry", PublicEnums.wfEnumErrorTypes.wfErrorDataSource, 0);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error", "StockJourMain.bRemoveEmptyEntry", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }

@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql, "StockMain.bSave", PublicEnums.wfEnumErrorTypes.wfErrorDataSource, 0);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql, "StockMain.bSave", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }
@@ -92,7 +92,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql + "-" + sWhere, "StockJourWarehouse.bUpdate", PublicEnums.wfEnumErrorTypes.wfErrorDataSource, 0);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql + "-" + sWhere, "StockJourWarehouse.bUpdate", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }
@@ -106,7 +106,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error", "StockJourWarehouse.bRemoveEmptyEntry", PublicEnums.wfEnumErrorTypes.wfErrorDataSource, 0);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error", "StockJourWarehouse.bRemoveEmptyEntry", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }

@@ -65,7 +65,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql, "StockMain.bSave", PublicEnums.wfEnumErrorTypes.wfErrorDataSource, 0);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql, "StockMain.bSave", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }
@@ -194,7 +194,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql + "-" + sWhere, "StockMain.bUpdate", PublicEnums.wfEnumErrorTypes.wfErrorDataSource, 0);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql + "-" + sWhere, "StockMain.bUpdate", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }
@@ -210,7 +210,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error", "StockMain.bRemoveEmptyEntry", PublicEnums.wfEnumErrorTypes.wfErrorDataSource, 0);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error", "StockMain.bRemoveEmptyEntry", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
         }

@@ -352,7 +352,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     sFrom = "(" + sSQL + ") t1";
                 }
 
-                rs = DataMethods.grsGetDBRecordset(oClientInfo, sExec, sFrom, "", "", "", PublicEnums.wfEnumDataSources.From_Replica);
+                rs = DataMethods.grsGetDBRecordset(oClientInfo, sExec, sFrom, "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // With no descriptive row found, a new row still carries the ids so a result line
                 // is written. Index 2 is HIDDENVariantID in sExec.
                 if (rs.EOF)
@@ -379,7 +379,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 sWhere = Extensions.gsClauseAnd(sWhere, "ISNULL(pv.MainVariantID, 0) = " + iVariantID.ToString());
                 // First booking over all time with the normal filters, not only within the range.
                 // If nothing is found, default(DateTime) is used.
-                dtInitialBooking = DataMethods.gdtGetDBValue(oClientInfo, "CAST(MIN(sjm.MovementDate) AS DATE)", sFrom, sWhere, default(DateTime), PublicEnums.wfEnumDataSources.From_Replica);
+                dtInitialBooking = DataMethods.gdtGetDBValue(oClientInfo, "CAST(MIN(sjm.MovementDate) AS DATE)", sFrom, sWhere, default(DateTime), PublicEnums.wfEnumDataSources.wfDataSourceData);
                 rs.Fields["InitialBooking"].Value = dtInitialBooking;
 
                 baseDecimals = rs.Fields["HIDDENBaseDecimals"].lValue;
@@ -389,7 +389,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 sTempClause = Extensions.gsClauseAnd(sWhere, "sjm.MovementDate < " + Extensions.gs2Sql(dtPeriodFrom));
                 // Opening stock is the net quantity of all movements before the range start, with
                 // 0 when there are none.
-                dInitialStock = DataMethods.gcGetDBValue(oClientInfo, "SUM(sjw.QuantityAdded - sjw.QuantityRemoved)", sFrom, sTempClause, decimal.Zero, PublicEnums.wfEnumDataSources.From_Replica);
+                dInitialStock = DataMethods.gcGetDBValue(oClientInfo, "SUM(sjw.QuantityAdded - sjw.QuantityRemoved)", sFrom, sTempClause, decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 rs.Fields["InitialStock"].Value = DataTypeFunctions.gsFormatNumber(dInitialStock, baseDecimals);
 
@@ -422,7 +422,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     operate = Extensions.gsClauseAnd(operate, "YEAR(sjm.MovementDate) = " + dtOperate.Year.ToString());
                     operate = Extensions.gsClauseAnd(operate, "MONTH(sjm.MovementDate) = " + dtOperate.Month.ToString());
 
-                    rsMonth = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(sjw.QuantityAdded), SUM(sjw.QuantityRemoved)", sFrom, operate, "", "", PublicEnums.wfEnumDataSources.From_Replica);
+                    rsMonth = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(sjw.QuantityAdded), SUM(sjw.QuantityRemoved)", sFrom, operate, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // Net change is additions minus removals. Removals are accumulated separately
                     // for the turnover figure.
                     dQuantity = rsMonth.Fields[0].cValue - rsMonth.Fields[1].cValue;

@@ -34,9 +34,9 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                         if (oStockInfo.bAskForNegativeStock)
                         {
                             errorMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Der Artikel $1$ (ID:$2$) würde einen negativen Bestand erhalten. Soll die Bewegung trotzdem durchgeführt werden?");
-                            errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID,"", PublicEnums.wfEnumDataSources.wfSourceMasterData), true);
+                            errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID,"", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
                             errorMessage = StringFunctions.Replace(errorMessage, "$2$", oStockInfo.lCurrentProductID, true);
-                            oStockInfo.oClientInfo.oErrors.bAdd(5012, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Warning);
+                            oStockInfo.oClientInfo.oErrors.bAdd(5012, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning);
                             oStockInfo.SetAskForNegative();
                         }
                         else
@@ -44,9 +44,9 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                             if (oStockInfoWarehouse.cQuantityToRemove>0)
                             {
                                 errorMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Negativer Bestand ist nicht zulässig Artikel $1$ (ID:$2$)");
-                                errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID,"",PublicEnums.wfEnumDataSources.wfSourceMasterData), true);
+                                errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID,"",PublicEnums.wfEnumDataSources.wfDataSourceData), true);
                                 errorMessage = StringFunctions.Replace(errorMessage, "$2$", oStockInfo.lCurrentProductID, true);
-                                oStockInfo.oClientInfo.oErrors.bAdd(1013, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Error);
+                                oStockInfo.oClientInfo.oErrors.bAdd(1013, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                 return false;
                             }
                             else
@@ -55,9 +55,9 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                                 // undoes an earlier inflow that no longer exists on this
                                 // warehouse.
                                 errorMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Der ursprüngliche Lagerbestand kann nicht mehr entnommen werden, da er nicht mehr vorhanden ist. Führen Sie bitte eine entsprechende Gegenbuchung für den Artikel $1$ durch (ID:$2$)");
-                                errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID,"", PublicEnums.wfEnumDataSources.wfSourceMasterData), true);
+                                errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID,"", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
                                 errorMessage = StringFunctions.Replace(errorMessage, "$2$", oStockInfo.lCurrentProductID, true);
-                                oStockInfo.oClientInfo.oErrors.bAdd(1014, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Error);
+                                oStockInfo.oClientInfo.oErrors.bAdd(1014, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                 return false;
                             }
                                 
@@ -98,7 +98,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     {
                         errorMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Bei dem Artikel $1 wurde kein Hauptlager hinterlegt.");
                         errorMessage = StringFunctions.Replace(errorMessage, "$1", Entities.gsGetEntityDesc(oStockInfo.oClientInfo, "Products", oStockInfo.lCurrentProductID), true);
-                        oStockInfo.oClientInfo.oErrors.bAdd(1110, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Error);
+                        oStockInfo.oClientInfo.oErrors.bAdd(1110, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                     oStockInfoWarehouse.lWarehouseID = lNewWarehouse;
@@ -112,9 +112,9 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                             if (oStockInfo.bAskForNegativeStock)
                             {
                                 errorMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Der Artikel $1$ (ID:$2$) würde einen negativen Bestand erhalten. Soll die Bewegung trotzdem durchgeführt werden?");
-                                errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfSourceMasterData), true);
+                                errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
                                 errorMessage = StringFunctions.Replace(errorMessage, "$2$", oStockInfo.lCurrentProductID, true);
-                                oStockInfo.oClientInfo.oErrors.bAdd(5012, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Warning);
+                                oStockInfo.oClientInfo.oErrors.bAdd(5012, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning);
                                 oStockInfo.SetAskForNegative();
                             }
                             else
@@ -122,17 +122,17 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                                 if (oStockInfoWarehouse.cQuantityToRemove > 0)
                                 {
                                     errorMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Nicht genügend freier Bestand Artikel $1$ - Lager $3a$");
-                                    errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfSourceMasterData), true);
-                                    errorMessage = StringFunctions.Replace(errorMessage, "$3a$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + oStockInfoWarehouse.lWarehouseID, "", PublicEnums.wfEnumDataSources.wfSourceMasterData), true);
-                                    oStockInfo.oClientInfo.oErrors.bAdd(1013, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Error);
+                                    errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
+                                    errorMessage = StringFunctions.Replace(errorMessage, "$3a$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + oStockInfoWarehouse.lWarehouseID, "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
+                                    oStockInfo.oClientInfo.oErrors.bAdd(1013, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                     return false;
                                 }
                                 else
                                 {
                                     errorMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Der ursprüngliche Lagerbestand kann nicht mehr entnommen werden, da er nicht mehr vorhanden ist. Führen Sie bitte eine entsprechende Gegenbuchung für den Artikel $1$ durch (ID:$2$)");
-                                    errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfSourceMasterData), true);
+                                    errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
                                     errorMessage = StringFunctions.Replace(errorMessage, "$2$", oStockInfo.lCurrentProductID, true);
-                                    oStockInfo.oClientInfo.oErrors.bAdd(1014, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Error);
+                                    oStockInfo.oClientInfo.oErrors.bAdd(1014, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                     return false;
                                 }
                             }
@@ -148,11 +148,11 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     if (oStockInfoWarehouse.cQuantityToAdd>0)
                     {
                         oStockInfo.oClientInfo.oErrors.bAdd(1021, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Der Artikel darf zur Zeit nicht auf das Lager gebucht werden, da dieses gesperrt ist."),
-                            Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Error);
+                            Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                     oStockInfo.oClientInfo.oErrors.bAdd(1021, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Der Artikel darf zur Zeit nicht von dem Lager gebucht werden, da dieses gesperrt ist."),
-                        Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Error);
+                        Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                     return false;
                 }
 
@@ -192,7 +192,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     if (oStockInfoWarehouse.cQuantityToRemove-oStockInfoWarehouse.cQuantityToAdd!=0)
                     {   
                         int lReservationPosAssignID = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "ReservationPosAssignID", "tdStockReservationPosAssignments", "ReservationPosID=" + oStockInfo.lNewReservationPosID +
-                            " AND VariantID=" + oStockInfoWarehouse.lVariantID, 0, PublicEnums.wfEnumDataSources.wfSourceTransaction);
+                            " AND VariantID=" + oStockInfoWarehouse.lVariantID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         // The assignment for this stock row grows by the net outflow. A net inflow
                         // therefore lowers QuantityRemoved.
@@ -202,7 +202,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                         // reservation position, and the whole movement is reported as failed.
                         if (DataMethods2.glDBUpdate(oStockInfo.oClientInfo, "tdStockReservationAssignStocks", sUpdate, sWhere)==0)
                         {
-                            oStockInfo.oClientInfo.oErrors.bAdd(3001, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Die Reservierung konnte nicht aktualisiert werden."), Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Error);
+                            oStockInfo.oClientInfo.oErrors.bAdd(3001, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Die Reservierung konnte nicht aktualisiert werden."), Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                             return false;
                         }
 
@@ -211,7 +211,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                         // MainVariantID being null.
                         int planningID = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "PlanningID",
                                 "tdProductPlanning left join tdProductVariants on tdProductPlanning.VariantID = tdProductVariants.VariantID",
-                                "OrderPosID=" + oStockInfo.lNewReservationPosID + " and (MainVariantID=" + oStockInfoWarehouse.lVariantID + " or MainVariantID is null)", 0, PublicEnums.wfEnumDataSources.wfSourceTransaction);
+                                "OrderPosID=" + oStockInfo.lNewReservationPosID + " and (MainVariantID=" + oStockInfoWarehouse.lVariantID + " or MainVariantID is null)", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (planningID != 0)
                         {
                             // Planning quantity moves opposite to the reservation assignment. A
@@ -229,7 +229,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             {
                 // The SQL text built so far is logged to help locate the failing statement. Any
                 // exception ends the movement with false.
-                oStockInfo.oClientInfo.oErrors.bAdd((int)1, "SQL Error - " + sSql, "StockWarehouse.bSave", PublicEnums.wfEnumErrorTypes.wfFehler_ErrorFatal);
+                oStockInfo.oClientInfo.oErrors.bAdd((int)1, "SQL Error - " + sSql, "StockWarehouse.bSave", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
         }
@@ -292,11 +292,11 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                         if ((oStockInfoWarehouse2.cQuantityToAdd > 0 || oStockInfoWarehouse2.cQuantityToRemove < 0))
                         {
                             oStockInfo.oClientInfo.oErrors.bAdd(1020, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Der Artikel darf zur Zeit nicht auf das Lager gebucht werden, da dieses gesperrt ist."),
-                                Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Error);
+                                Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                             return false;
                         }
                         oStockInfo.oClientInfo.oErrors.bAdd(1020, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Der Artikel darf zur Zeit nicht von dem Lager gebucht werden, da dieses gesperrt ist."),
-                            Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Error);
+                            Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         return false;
                     }
                 }
@@ -314,9 +314,9 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                             if (oStockInfo.bAskForNegativeStock)
                             {
                                 string sErrorMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Der Artikel $1$ (ID:$2$) würde einen negativen Bestand erhalten. Soll die Bewegung trotzdem durchgeführt werden?");
-                                sErrorMessage = StringFunctions.Replace(sErrorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfSourceMasterData), true);
+                                sErrorMessage = StringFunctions.Replace(sErrorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
                                 sErrorMessage = StringFunctions.Replace(sErrorMessage, "$2$", oStockInfo.lCurrentProductID, true);
-                                oStockInfo.oClientInfo.oErrors.bAdd(5010, sErrorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Warning);
+                                oStockInfo.oClientInfo.oErrors.bAdd(5010, sErrorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning);
                                 // Returns true after only a warning (5010), without booking
                                 // anything, so the caller can ask the user and repeat the
                                 // movement.
@@ -325,9 +325,9 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
 
 
                             string sErrorMessage2 = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Negativer Bestand ist nicht zulässig Artikel $1$ (ID:$2$)");
-                            sErrorMessage2 = StringFunctions.Replace(sErrorMessage2, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfSourceMasterData), true);
+                            sErrorMessage2 = StringFunctions.Replace(sErrorMessage2, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
                             sErrorMessage2 = StringFunctions.Replace(sErrorMessage2, "$2$", oStockInfo.lCurrentProductID, true);
-                            oStockInfo.oClientInfo.oErrors.bAdd(1011, sErrorMessage2, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Error);
+                            oStockInfo.oClientInfo.oErrors.bAdd(1011, sErrorMessage2, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                             return true;
                         }
                     }
@@ -341,17 +341,17 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                             if (oStockInfo.bAskForNegativeStock)
                             {
                                 string errorMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Der Artikel $1$ (ID:$2$) würde einen negativen Bestand erhalten. Soll die Bewegung trotzdem durchgeführt werden?");
-                                errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfSourceMasterData), true);
+                                errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
                                 errorMessage = StringFunctions.Replace(errorMessage, "$2$", oStockInfo.lCurrentProductID, true);
-                                oStockInfo.oClientInfo.oErrors.bAdd(5011, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Warning);
+                                oStockInfo.oClientInfo.oErrors.bAdd(5011, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning);
                                 oStockInfo.SetAskForNegative();
                             }
                             else
                             {
                                 string errorMessage = Dictionary.gsTranslate(oStockInfo.oClientInfo, "Negativer Bestand ist nicht zulässig Artikel $1$ (ID:$2$)");
-                                errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfSourceMasterData), true);
+                                errorMessage = StringFunctions.Replace(errorMessage, "$1$", DataMethods.gsGetDBValue(oStockInfo.oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID, "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
                                 errorMessage = StringFunctions.Replace(errorMessage, "$2$", oStockInfo.lCurrentProductID, true);
-                                oStockInfo.oClientInfo.oErrors.bAdd(1012, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Error);
+                                oStockInfo.oClientInfo.oErrors.bAdd(1012, errorMessage, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                 return true;
                             }
                         }
@@ -377,13 +377,13 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                         if (oStockInfoWarehouse.cQuantityToRemove- oStockInfoWarehouse.cQuantityToAdd!=0)
                         {   
                             int lReservationPosAssignID = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "ReservationPosAssignID", "tdStockReservationPosAssignments", "ReservationPosID=" + oStockInfo.lNewReservationPosID +
-                                " AND VariantID=" + oStockInfoWarehouse.lVariantID, 0, PublicEnums.wfEnumDataSources.wfSourceTransaction);
+                                " AND VariantID=" + oStockInfoWarehouse.lVariantID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                             string sUpdate = "QuantityRemoved = QuantityRemoved + " + DataTypeFunctions.Str(oStockInfoWarehouse.cQuantityToRemove) + " - " + DataTypeFunctions.Str(oStockInfoWarehouse.cQuantityToAdd);
                             string sWhere = "ReservationPosAssignID=" + lReservationPosAssignID + " AND StockwarehouseID=" + oStockInfoWarehouse.lStockWarehouseID;
                             if (DataMethods2.glDBUpdate(oStockInfo.oClientInfo, "tdStockReservationAssignStocks", sUpdate, sWhere) == 0)
                             {
-                                oStockInfo.oClientInfo.oErrors.bAdd(3000, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Die Reservierung könnte nicht aktualisiert werden."), Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfFehler_Error);
+                                oStockInfo.oClientInfo.oErrors.bAdd(3000, Dictionary.gsTranslate(oStockInfo.oClientInfo, "Die Reservierung könnte nicht aktualisiert werden."), Dictionary.gsTranslate(oStockInfo.oClientInfo, "Lagerautomat"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                 return false;
                             }
 
@@ -391,8 +391,8 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                             // position, not just this warehouse. It is compared with the
                             // position's BaseQuantity to decide whether the position is complete.
                             decimal cReservationAssignQuantity = DataMethods.gcGetDBValue(oStockInfo.oClientInfo, "sum(tdStockReservationAssignStocks.QuantityRemoved)", "tdStockReservationPosAssignments " +
-                                                                    "LEFT JOIN tdStockReservationAssignStocks on tdStockReservationAssignStocks.ReservationPosAssignID = tdStockReservationPosAssignments.ReservationPosAssignID", "ReservationPosID=" + oStockInfo.lNewReservationPosID, 0, PublicEnums.wfEnumDataSources.wfSourceTransaction);
-                            decimal cReservationQuantity = DataMethods.gcGetDBValue(oStockInfo.oClientInfo, "BaseQuantity", "tdStockReservationPositions", "ReservationPosID=" + oStockInfo.lNewReservationPosID, 0, PublicEnums.wfEnumDataSources.wfSourceTransaction);
+                                                                    "LEFT JOIN tdStockReservationAssignStocks on tdStockReservationAssignStocks.ReservationPosAssignID = tdStockReservationPosAssignments.ReservationPosAssignID", "ReservationPosID=" + oStockInfo.lNewReservationPosID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                            decimal cReservationQuantity = DataMethods.gcGetDBValue(oStockInfo.oClientInfo, "BaseQuantity", "tdStockReservationPositions", "ReservationPosID=" + oStockInfo.lNewReservationPosID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                             // For example, with 6 removed so far and a base quantity of 6, the
                             // position is complete. With 5, it stays open.
                             if (cReservationAssignQuantity>=cReservationQuantity)
@@ -407,13 +407,13 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                                     // covered by removals of that main variant or of its
                                     // sub-variants. One shortfall leaves the whole position open.
                                     bool bIsAssigned = true;
-                                    NativeRecordset rs = DataMethods.grsGetDBRecordset(oStockInfo.oClientInfo, "BaseQuantity,MainVariantID", "tdStockReservationPositionVariants", "ReservationPosID=" + oStockInfo.lNewReservationPosID, "", "", PublicEnums.wfEnumDataSources.wfSourceTransaction);
+                                    NativeRecordset rs = DataMethods.grsGetDBRecordset(oStockInfo.oClientInfo, "BaseQuantity,MainVariantID", "tdStockReservationPositionVariants", "ReservationPosID=" + oStockInfo.lNewReservationPosID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                                     while (!rs.EOF)
                                     {
                                         cReservationAssignQuantity = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "sum(tdStockReservationAssignStocks.QuantityRemoved)", "tdStockReservationPosAssignments " +
                                                                             "LEFT JOIN tdStockReservationAssignStocks on tdStockReservationAssignStocks.ReservationPosAssignID = tdStockReservationPosAssignments.ReservationPosAssignID " +
                                                                             "left join  tdProductVariants on tdProductVariants.VariantID = tdStockReservationAssignStocks.VariantID", "ReservationPosID=" + oStockInfo.lNewReservationPosID + " AND (tdProductVariants.MainVariantID=" + rs.get_Item("MainVariantID").lValue
-                                                                            + " OR tdProductVariants.VariantID=" + rs.get_Item("MainVariantID").lValue + ")", 0, PublicEnums.wfEnumDataSources.wfSourceTransaction);
+                                                                            + " OR tdProductVariants.VariantID=" + rs.get_Item("MainVariantID").lValue + ")", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                                         cReservationQuantity = rs.get_Item("BaseQuantity").cValue;
                                         if (cReservationAssignQuantity < cReservationQuantity)
                                         {
@@ -429,7 +429,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
 
                             int planningID = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "PlanningID",
                                 "tdProductPlanning left join tdProductVariants on tdProductPlanning.VariantID = tdProductVariants.VariantID",
-                                "OrderPosID=" + oStockInfo.lNewReservationPosID + " and (MainVariantID=" + oStockInfoWarehouse.lVariantID + " or MainVariantID is null)", 0, PublicEnums.wfEnumDataSources.wfSourceTransaction);
+                                "OrderPosID=" + oStockInfo.lNewReservationPosID + " and (MainVariantID=" + oStockInfoWarehouse.lVariantID + " or MainVariantID is null)", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                             if (planningID != 0)
                             {
                                 string sordPlanU = "Quantity = Quantity - " + DataTypeFunctions.Str(oStockInfoWarehouse.cQuantityToRemove) + " + " + DataTypeFunctions.Str(oStockInfoWarehouse.cQuantityToAdd);
@@ -449,7 +449,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd((int)1, "SQL Error - " + setClause + "-" + whereClause, "StockMain.bUpdate", PublicEnums.wfEnumErrorTypes.wfFehler_ErrorFatal);
+                oStockInfo.oClientInfo.oErrors.bAdd((int)1, "SQL Error - " + setClause + "-" + whereClause, "StockMain.bUpdate", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
 		}
@@ -466,7 +466,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd((int)1, "SQL Error", "StockWarehouse.bRemoveEmptyEntry", PublicEnums.wfEnumErrorTypes.wfFehler_ErrorFatal);
+                oStockInfo.oClientInfo.oErrors.bAdd((int)1, "SQL Error", "StockWarehouse.bRemoveEmptyEntry", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
         }

@@ -35,10 +35,10 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
 
                 // The left join keeps products with no stock-info row. It only compares the row
                 // with DivisionNr 0 and VariantID 0.
-                rs = DataMethods.grsGetDBRecordset(oClientInfo, "p.ProductID,psi.Stock", "tdProducts as p left join tdProductstockInfo as psi  on p.ProductID = psi.Productid  AND psi.DivisionNr=0 AND psi.VariantID=0", "", "", "p.ProductID", PublicEnums.wfEnumDataSources.wfUseDBDirect);
+                rs = DataMethods.grsGetDBRecordset(oClientInfo, "p.ProductID,psi.Stock", "tdProducts as p left join tdProductstockInfo as psi  on p.ProductID = psi.Productid  AND psi.DivisionNr=0 AND psi.VariantID=0", "", "", "p.ProductID", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rs.EOF)
                 {
-                    cQuantity = DataMethods.gcGetDBValue(oClientInfo, "Sum(Quantity)", "tdStockMain", "ProductID=" + rs["ProductID"].lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfUseDBDirect);
+                    cQuantity = DataMethods.gcGetDBValue(oClientInfo, "Sum(Quantity)", "tdStockMain", "ProductID=" + rs["ProductID"].lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // Check type 2 stores the journal-derived sum as Value1 and the stored Stock
                     // as Value2. For example, a sum of 12 against a Stock of 10 is logged as (12,
                     // 10, 2).
@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
 
                 // Lists stock entries whose quantity differs from the sum of their warehouse rows.
                 // The ProductID parameter of mbAddErrorProduct receives the StockMainID here.
-                rs = DataMethods.grsGetDBRecordset(oClientInfo, "productid, tdStockMain.Stockmainid, quantity as SumMain , sum(WarehouseQuantity) as SumWarehouse", "tdStockMain left join tdstockWarehouses on tdStockMain.Stockmainid = tdstockWarehouses.StockMainiD", "", "tdStockMain.Stockmainid,quantity, Productid having quantity <> sum(WarehouseQuantity)", "Productid", PublicEnums.wfEnumDataSources.wfUseDBDirect);
+                rs = DataMethods.grsGetDBRecordset(oClientInfo, "productid, tdStockMain.Stockmainid, quantity as SumMain , sum(WarehouseQuantity) as SumWarehouse", "tdStockMain left join tdstockWarehouses on tdStockMain.Stockmainid = tdstockWarehouses.StockMainiD", "", "tdStockMain.Stockmainid,quantity, Productid having quantity <> sum(WarehouseQuantity)", "Productid", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rs.EOF)
                 {
                     // Check type 4 does not clear bOk, so these rows are logged but the method can
@@ -81,7 +81,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
 
                 // The left join returns one row per warehouse line, so a header with several lines
                 // is logged several times.
-                rs = DataMethods.grsGetDBRecordset(oClientInfo, "tdStockJournalMain.Productid,tdStockJournalMain.JournalMainID,	journalWarehouseid, tdStockJournalMain.QuantityAdded, tdStockJournalMain.QuantityRemoved, PosID", "tdStockJournalMain left join tdStockJournalWarehouse on tdStockJournalMain.JournalmainID = tdStockJournalWarehouse.JournalmainID", sWhere, "", "tdStockJournalMain.Productid", PublicEnums.wfEnumDataSources.wfUseDBDirect);
+                rs = DataMethods.grsGetDBRecordset(oClientInfo, "tdStockJournalMain.Productid,tdStockJournalMain.JournalMainID,	journalWarehouseid, tdStockJournalMain.QuantityAdded, tdStockJournalMain.QuantityRemoved, PosID", "tdStockJournalMain left join tdStockJournalWarehouse on tdStockJournalMain.JournalmainID = tdStockJournalWarehouse.JournalmainID", sWhere, "", "tdStockJournalMain.Productid", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rs.EOF)
                 {
                     // Check type -1 stores the JournalMainID with the header's added and removed
@@ -115,7 +115,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
 
                 // Ordering by JournalMainID replays the movements in the order they were recorded.
                 // Serial inserts and deletes depend on that order.
-                rsJournalMain = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdStockJournalMain", "ProductID=" + lProductID.ToString(), "", "JournalMainID", PublicEnums.wfEnumDataSources.wfUseDBDirect);
+                rsJournalMain = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdStockJournalMain", "ProductID=" + lProductID.ToString(), "", "JournalMainID", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rsJournalMain.EOF)
                 {
                     //Insert/Update StockMain
@@ -151,7 +151,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     }
 
                     //Insert/Update Warehouse
-                    rsJournalWarehouse = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdStockJournalWarehouse", "JournalMainID=" + rsJournalMain["JournalMainID"].lValue.ToString(), "", "JournalMainID,JournalWarehouseID", PublicEnums.wfEnumDataSources.wfUseDBDirect);
+                    rsJournalWarehouse = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdStockJournalWarehouse", "JournalMainID=" + rsJournalMain["JournalMainID"].lValue.ToString(), "", "JournalMainID,JournalWarehouseID", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!rsJournalWarehouse.EOF)
                     {
                         // Same rule as the main stock row: the first occurrence inserts, later
@@ -178,7 +178,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                         }
 
                         //Insert/Update SerialNumbers
-                        rsSerial = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdStockJournalSerialNumbers", "JournalWarehouseID=" + rsJournalWarehouse["JournalWarehouseID"].lValue.ToString(), "", "JournalWarehouseID", PublicEnums.wfEnumDataSources.wfUseDBDirect);
+                        rsSerial = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdStockJournalSerialNumbers", "JournalWarehouseID=" + rsJournalWarehouse["JournalWarehouseID"].lValue.ToString(), "", "JournalWarehouseID", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         while (!rsSerial.EOF)
                         {
                             // A warehouse line with any added quantity inserts the serial number.

@@ -64,7 +64,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
 
             // Reads from the slave data source.
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdStockReservations",
-                "ReservationID=" + lReservationID.ToString(), "", "", PublicEnums.wfEnumDataSources.enuDBSlave);
+                "ReservationID=" + lReservationID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rs.EOF)
             {
@@ -92,7 +92,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
             moPositions = null;
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdStockReservationPositions", 
                 "ReservationID=" + oMember.get_lProp("ReservationID",0).ToString(), 
-                "", "", PublicEnums.wfEnumDataSources.enuDBSlave);
+                "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rs.EOF)
             {
                 ReservationPosition oReservationPos = new ReservationPosition();
@@ -179,7 +179,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
 
                 // The condition "1=2" returns no rows. It only provides the column layout used to
                 // build the insert expression.
-                Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdStockReservations", "1=2", "", "", PublicEnums.wfEnumDataSources.enuDBSlave);
+                Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdStockReservations", "1=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
                 DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oMember, rs, "", ref sColumns, ref sValues);
@@ -210,7 +210,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
                 // With no ID, reuse the unsaved reservation (SavedMode = 0) for the same AddressID
                 // and current user, so repeated saves update one draft instead of failing.
                 oMember.set_Prop("ReservationID", DataMethods.glGetDBValue(oClientInfo, "ReservationID", "tdStockReservations", "AddressID=" + oMember.get_lProp("AddressID", 0).ToString() +
-                    " AND UserInitials =" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) + " AND SavedMode = 0", 0, PublicEnums.wfEnumDataSources.enuDBSlave));
+                    " AND UserInitials =" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) + " AND SavedMode = 0", 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
             }
 
             if (oMember.get_lProp("ReservationID", 0) == 0)
@@ -245,7 +245,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
 
             sWhere = "ReservationID=" + oMember.get_lProp("ReservationID", 0).ToString();
 
-            rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdStockReservations", sWhere, "", "", PublicEnums.wfEnumDataSources.enuDBSlave);
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdStockReservations", sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rs.EOF)
             {

@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
       if (lReservationPosAssignID==0)
         return false;
       Recordset rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPosAssignments","ReservationPosAssignID="+ lReservationPosAssignID.ToString(),
-        "","",PublicEnums.wfEnumDataSources.Local);
+        "","",PublicEnums.wfEnumDataSources.wfDataSourceData);
       if (rs.EOF){
         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo,"Fehler beim Lesen der Zuordnung:") + lReservationPosAssignID.ToString());
         return false;
@@ -73,7 +73,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
         return false;
       // If several assignments share the position and variant, only the first row is loaded.
       Recordset rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPosAssignments","ReservationPosID="+ lReservationPosID.ToString() +
-        " AND VariantID="+lVariantID.ToString(),"","",PublicEnums.wfEnumDataSources.Local);
+        " AND VariantID="+lVariantID.ToString(),"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
       if (rs.EOF)
         return false;
       DynamicObjectTools.gbInit(oMember,rs);
@@ -109,7 +109,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
       // non-empty list recounts them.
       if (sIdentGroups.bIsNotNullOrEmpty()){
         lProductID=DataMethods.glGetDBValue(oClientInfo,"ProductID","tdStockReservationPositions",
-          "ReservationPosID="+oMember.get_lProp("ReservationPosID",0).ToString(),0,PublicEnums.wfEnumDataSources.Local);
+          "ReservationPosID="+oMember.get_lProp("ReservationPosID",0).ToString(),0,PublicEnums.wfEnumDataSources.wfDataSourceData);
         // IdentGroups is a semicolon-separated list of group IDs, for example "12;15" adds groups
         // 12 and 15.
         asIdents=StringFunctions.Split(sIdentGroups,";");
@@ -119,11 +119,11 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
           if (!DataMethods.gbDBExists(oClientInfo,"tdStockReservationPosAssignIdents.ReservationPosAssignID","tdStockReservationPosAssignIdents " +
             "inner join tdStockReservationPosAssignments on tdStockReservationPosAssignIdents.ReservationPosAssignID = tdStockReservationPosAssignments.ReservationPosAssignID " +
             "inner join tdStockReservationPositions on tdStockReservationPositions.ReservationPosID = tdStockReservationPosAssignments.ReservationPosID",
-            "IsCompleted = 0 AND IdentGroupID="+DataTypeFunctions.glCInt(sIdentGroup).ToString() +" AND ProductID="+lProductID.ToString(),PublicEnums.wfEnumDataSources.Local)){
+            "IsCompleted = 0 AND IdentGroupID="+DataTypeFunctions.glCInt(sIdentGroup).ToString() +" AND ProductID="+lProductID.ToString(),PublicEnums.wfEnumDataSources.wfDataSourceData)){
             sWhere = "ReservationPosAssignID=" + lReservationAssignID.ToString() + " AND IdentGroupID=" + DataTypeFunctions.glCInt(sIdentGroup);
             // Rows already linked to this assignment are not inserted again, so saving the same
             // list twice adds no duplicates.
-            if (!DataMethods.gbDBExists(oClientInfo,"IdentGroupID","tdStockReservationPosAssignIdents",sWhere,PublicEnums.wfEnumDataSources.Local)){
+            if (!DataMethods.gbDBExists(oClientInfo,"IdentGroupID","tdStockReservationPosAssignIdents",sWhere,PublicEnums.wfEnumDataSources.wfDataSourceData)){
               sSql="INSERT INTO tdStockReservationPosAssignIdents (ReservationPosAssignID,IdentGroupID) VALUES($1$,$2$)";
               sSql=StringFunctions.Replace(sSql,"$1$",lReservationAssignID,true);
               sSql=StringFunctions.Replace(sSql,"$2$",DataTypeFunctions.glCInt(sIdentGroup),true);
@@ -134,7 +134,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
         }
         // The loop counter is replaced by a database count, so BaseQuantity reflects all linked
         // groups, including earlier ones, not only those added now.
-        liIdentCount=DataMethods.glGetDBCount(oClientInfo,"tdStockReservationPosAssignIdents","ReservationPosAssignID=" +  lReservationAssignID.ToString(),"*",PublicEnums.wfEnumDataSources.Local);
+        liIdentCount=DataMethods.glGetDBCount(oClientInfo,"tdStockReservationPosAssignIdents","ReservationPosAssignID=" +  lReservationAssignID.ToString(),"*",PublicEnums.wfEnumDataSources.wfDataSourceData);
         // Reloading IdentGroups here keeps the in-memory list in line with the rows, dropping
         // groups that were skipped above.
         mbSetIdents(oClientInfo);
@@ -142,7 +142,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
       }
 
       sWhere="ReservationPosAssignID=" + oMember.get_lProp("ReservationPosAssignID",0).ToString();
-      rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPosAssignments",sWhere,"","",PublicEnums.wfEnumDataSources.Local);
+      rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPosAssignments",sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
       if (rs.EOF){
         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo,"Fehler beim Aktualisieren der Reservierungsposition:") + oMember.get_lProp("ReservationPosID",0).ToString());
         return false;
@@ -184,14 +184,14 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
         oMember.set_Prop("ReservationPosAssignID",lReservationAssignID);
         // The 1=2 filter returns no rows, only the column layout used to build the insert
         // expression.
-        rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPosAssignments","1=2","","",PublicEnums.wfEnumDataSources.Local);
+        rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPosAssignments","1=2","","",PublicEnums.wfEnumDataSources.wfDataSourceData);
         DynamicObjectTools.gbBuildInsertExpression(oClientInfo,oMember,rs,"",ref sTable,ref sValues);
         sSql="INSERT INTO tdStockReservationPosAssignments(" + sTable + ") VALUES(" + sValues + ")";
         DataMethods2.glDBExecute(oClientInfo,sSql);
         sIdentGroups=oMember.get_sProp("IdentGroups","");
         if (sIdentGroups.bIsNotNullOrEmpty()){
           int lProductID=DataMethods.glGetDBValue(oClientInfo,"ProductID","tdStockReservationPositions",
-            "ReservationPosID="+oMember.get_lProp("ReservationPosID",0).ToString(),0,PublicEnums.wfEnumDataSources.Local);
+            "ReservationPosID="+oMember.get_lProp("ReservationPosID",0).ToString(),0,PublicEnums.wfEnumDataSources.wfDataSourceData);
           asIdents=StringFunctions.Split(sIdentGroups,";");
           foreach (string sIdentGroup in asIdents){
             // Same rule as in bSave: groups held by another open reservation of the product are
@@ -199,7 +199,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
             if (!DataMethods.gbDBExists(oClientInfo,"tdStockReservationPosAssignIdents.ReservationPosAssignID","tdStockReservationPosAssignIdents " +
               "inner join tdStockReservationPosAssignments on tdStockReservationPosAssignIdents.ReservationPosAssignID = tdStockReservationPosAssignments.ReservationPosAssignID " +
               "inner join tdStockReservationPositions on tdStockReservationPositions.ReservationPosID = tdStockReservationPosAssignments.ReservationPosID",
-              "IsCompleted = 0 AND IdentGroupID="+DataTypeFunctions.glCInt(sIdentGroup).ToString() +" AND ProductID="+lProductID.ToString(),PublicEnums.wfEnumDataSources.Local)){
+              "IsCompleted = 0 AND IdentGroupID="+DataTypeFunctions.glCInt(sIdentGroup).ToString() +" AND ProductID="+lProductID.ToString(),PublicEnums.wfEnumDataSources.wfDataSourceData)){
               sSql="INSERT INTO tdStockReservationPosAssignIdents (ReservationPosAssignID,IdentGroupID) VALUES($1$,$2$)";
               sSql=StringFunctions.Replace(sSql,"$1$",lReservationAssignID,true);
               sSql=StringFunctions.Replace(sSql,"$2$",DataTypeFunctions.glCInt(sIdentGroup),true);
@@ -229,7 +229,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
           return false;
         }
         // The empty record set only supplies column metadata for the update expression.
-        rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPosAssignments","1=2","","",PublicEnums.wfEnumDataSources.Local);
+        rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPosAssignments","1=2","","",PublicEnums.wfEnumDataSources.wfDataSourceData);
         DynamicObjectTools.gbBuildUpdateExpression(oClientInfo,oMember,rs,"",ref sSql);
         if (sSql.bIsNotNullOrEmpty())
           DataMethods2.glDBUpdate(oClientInfo,"tdStockReservationPosAssignments",sSql,"ReservationPosAssignID=" + oMember.get_lProp("ReservationPosAssignID",0).ToString());
@@ -280,7 +280,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
 
       // The sum over all stock rows of this assignment becomes its quantity; no rows yields zero.
       decimal cQuantity=DataMethods.gcGetDBValue(oClientInfo,"Sum(BaseQuantity) as SumBase","tdStockReservationAssignStocks","ReservationPosAssignID="+lReservationPosAssignID.ToString(),
-        decimal.Zero,PublicEnums.wfEnumDataSources.Local);
+        decimal.Zero,PublicEnums.wfEnumDataSources.wfDataSourceData);
       // A positive total updates BaseQuantity; zero or less deletes the whole assignment through
       // bDelete.
       if (cQuantity>decimal.Zero){
@@ -314,7 +314,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo,"Fehler beim Löschen: Keine ReservationPosAssignID angegeben."));
         return false;
       } else  {
-        rs=DataMethods.grsGetDBRecordset(oClientInfo,"IdentGroupID","tdStockReservationPosAssignIdents","ReservationPosAssignID=" + lReservationAssignID.ToString(),"","",PublicEnums.wfEnumDataSources.Local);
+        rs=DataMethods.grsGetDBRecordset(oClientInfo,"IdentGroupID","tdStockReservationPosAssignIdents","ReservationPosAssignID=" + lReservationAssignID.ToString(),"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
         while (!rs.EOF){
           if (oIdentGroups.sString.bIsNotNullOrEmpty())
             oIdentGroups.bAppend(";");

@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
         "tdStockReservationPosAssignments LEFT JOIN tdStockReservationAssignStocks on tdStockReservationAssignStocks.ReservationPosAssignID = tdStockReservationPosAssignments.ReservationPosAssignID left join " +
         " tdProductVariants on tdProductVariants.VariantID = tdStockReservationAssignStocks.VariantID",
         "ReservationPosID="+oMember.get_lProp("ReservationPosID",0).ToString()+
-        " AND "+sVariantClause,0,PublicEnums.wfEnumDataSources.Local);
+        " AND "+sVariantClause,0,PublicEnums.wfEnumDataSources.wfDataSourceData);
     }
     /// <summary>
     /// Calculates the total quantity of variants assigned to the reservation position
@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
         "tdStockReservationPosAssignments LEFT JOIN tdStockReservationAssignStocks on tdStockReservationAssignStocks.ReservationPosAssignID = tdStockReservationPosAssignments.ReservationPosAssignID left join " +
         " tdProductVariants on tdProductVariants.VariantID = tdStockReservationAssignStocks.VariantID",
         "ReservationPosID="+oMember.get_lProp("ReservationPosID",0).ToString()+
-        " AND "+sVariantClause,decimal.Zero,PublicEnums.wfEnumDataSources.Local);
+        " AND "+sVariantClause,decimal.Zero,PublicEnums.wfEnumDataSources.wfDataSourceData);
     }
     /// <summary>
     /// Calculates the total quantity of variants assigned and not removed to the reservation position
@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
         "tdStockReservationPosAssignments LEFT JOIN tdStockReservationAssignStocks on tdStockReservationAssignStocks.ReservationPosAssignID = tdStockReservationPosAssignments.ReservationPosAssignID left join " +
         " tdProductVariants on tdProductVariants.VariantID = tdStockReservationAssignStocks.VariantID",
         "ReservationPosID="+oMember.get_lProp("ReservationPosID",0).ToString()+
-        " AND "+sVariantClause,decimal.Zero,PublicEnums.wfEnumDataSources.Local);
+        " AND "+sVariantClause,decimal.Zero,PublicEnums.wfEnumDataSources.wfDataSourceData);
     }
     /// <summary>
     /// calculates the total quantity assigned and not removed for a reservation, with given variant
@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
         " tdProductVariants on tdProductVariants.VariantID = tdStockReservationAssignStocks.VariantID",
         "ReservationPosID="+oMember.get_lProp("ReservationPosID",0).ToString()+
         " AND tdStockReservationAssignStocks.VariantID="+lVariantID.ToString(),
-        decimal.Zero,PublicEnums.wfEnumDataSources.Local);
+        decimal.Zero,PublicEnums.wfEnumDataSources.wfDataSourceData);
     }
     /// <summary>
     /// Load data
@@ -144,7 +144,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
       if (lReservationPosID==0)
         return false;
       Recordset rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPositionVariants","ReservationPosID="+ lReservationPosID.ToString()
-        +" AND MainVariantID="+lMainVariantID.ToString(),"","",PublicEnums.wfEnumDataSources.Local);
+        +" AND MainVariantID="+lMainVariantID.ToString(),"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
       if (rs.EOF){
         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo,"Fehler beim Lesen der Variante:") + lReservationPosID.ToString());
         return false;
@@ -172,7 +172,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
       // A zero quantity deletes the variant row instead of storing it, so stored rows always have
       // a nonzero quantity.
       if (oMember.get_lProp("BaseQuantity",0)!=0){
-        rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPositionVariants",sWhere,"","",PublicEnums.wfEnumDataSources.Local);
+        rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPositionVariants",sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
         // A missing row is inserted instead of updated; bInsert's result is not passed on.
         if (rs.EOF){
           bInsert(oClientInfo);
@@ -204,7 +204,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
       // A zero quantity is treated as success with nothing written, matching bSave's rule.
       if (oMember.get_lProp("BaseQuantity",0)==0)
         return true;
-      rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPositionVariants","1=2","","",PublicEnums.wfEnumDataSources.Local);
+      rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPositionVariants","1=2","","",PublicEnums.wfEnumDataSources.wfDataSourceData);
       DynamicObjectTools.gbBuildInsertExpression(oClientInfo,oMember,rs,"",ref sTable,ref sValues);
       string sSql="INSERT INTO tdStockReservationPositionVariants(" + sTable + ") VALUES(" + sValues + ")";
       DataMethods2.glDBExecute(oClientInfo,sSql);
@@ -233,7 +233,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
       } else {
         rs=DataMethods.grsGetDBRecordset(oClientInfo,"tdStockReservationPosAssignments.*","tdStockReservationPosAssignments INNER JOIN " +
           "tdProductVariants ON tdStockReservationPosAssignments.VariantID = tdProductVariants.VariantID"
-          ,"ReservationPosID=" + lReservationPosID.ToString() +" AND MainVariantID="+lMainVariantID.ToString(),"","",PublicEnums.wfEnumDataSources.Local);
+          ,"ReservationPosID=" + lReservationPosID.ToString() +" AND MainVariantID="+lMainVariantID.ToString(),"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
         // Each assignment is deleted through its own class so stock and identity rows go with it;
         // the first failure stops the loop and leaves the variant row in place.
         while(!rs.EOF){

@@ -71,7 +71,7 @@ namespace dorrador.BusinessTasks.Stock.StockSerialNumbers
 
 				// Each dimension has its own format mask, so dimensions are raised independently
 				// of each other.
-				sMask = DataMethods.gsGetDBValue( oClientInfo, "DimensionFormat", "tdDimensions", "DimensionID=" + DataTypeFunctions.glCInt(sTare[0]), "", PublicEnums.wfEnumDataSources.neByID );
+				sMask = DataMethods.gsGetDBValue( oClientInfo, "DimensionFormat", "tdDimensions", "DimensionID=" + DataTypeFunctions.glCInt(sTare[0]), "", PublicEnums.wfEnumDataSources.wfDataSourceData );
 
 				sValue = gsIncrValue(oClientInfo, sTare[1], sMask);
 
@@ -122,14 +122,14 @@ namespace dorrador.BusinessTasks.Stock.StockSerialNumbers
 						// When a dimension is unique across all products, a match is searched in
 						// every product. Otherwise it is searched only within this product and
 						// variant.
-						bUnique = DataMethods.gbGetDBValue(oClientInfo, "DimensionUniqueAllProducts", "tdDimensions", "DimensionID=" + sIdent[0], false, PublicEnums.wfEnumDataSources.neByID);
+						bUnique = DataMethods.gbGetDBValue(oClientInfo, "DimensionUniqueAllProducts", "tdDimensions", "DimensionID=" + sIdent[0], false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 						if (bUnique)
 							sWhere = " DimensionID=" + sIdent[0] + " And SerialNumber=" + DataTools.gsStr2Sql(sIdent[1]);
 						else
 							sWhere = " ProductID=" + this.lProductID + " And VariantID=" + this.lVariantID + " And DimensionID=" + sIdent[0] + " And SerialNumber=" + DataTools.gsStr2Sql(sIdent[1]);
 
-						this.lIdentGroup = DataMethods.glGetDBValue(oClientInfo, "IdentGroup", "tdSerialNumbers", sWhere, 0, PublicEnums.wfEnumDataSources.neByID);
+						this.lIdentGroup = DataMethods.glGetDBValue(oClientInfo, "IdentGroup", "tdSerialNumbers", sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 						if (lIdentGroup > 0)
 						{
@@ -748,7 +748,7 @@ namespace dorrador.BusinessTasks.Stock.StockSerialNumbers
 
             if( !SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SerialNumbers", "Create", "", this, ref sMessage) )
             {
-                oClientInfo.oErrors.bAdd(0, sMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.neError, 0);
+                oClientInfo.oErrors.bAdd(0, sMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 oClientInfo.LogSysEvent("Error SysEvent:" + sMessage);
                 return "";
             }

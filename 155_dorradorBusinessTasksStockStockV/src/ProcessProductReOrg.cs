@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
 
             //Artikel ohne Artikelvarianten 
             rs = DataMethods.grsGetDBRecordset(oClientInfo, "tdProducts.ProductID", "tdProducts", sClause.gsClauseAnd("tdProducts.VariantPrices=0"), "",
-                    "", wfEnumDataSources.wfCalcData);
+                    "", wfEnumDataSources.wfDataSourceData);
 
             while (!rs.EOF)
             {
@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                 "tdProducts.ProductID,pv.VariantID",
                 "tdProducts INNER JOIN tdProductVariants pv ON tdProducts.ProductID=pv.ProductID",
                 sClause, "",
-                "", wfEnumDataSources.wfCalcData);
+                "", wfEnumDataSources.wfDataSourceData);
 
             // first is not reset, so the separator carries on across both queries and the list
             // stays one ";"-joined string with no leading separator.
@@ -108,7 +108,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
 						// If the group name is unknown, the tree is likely empty, so the
 						// LEFT(...,0) test would match every group.
 						string sProductGroupTree = DataMethods.gsGetDBValue(oClientInfo,"ProductGroupTree","tdProductGroups",
-							"ProductGroupName="+DataTools.gsStr2Sql(productGroup),"",wfEnumDataSources.wfCalcData);
+							"ProductGroupName="+DataTools.gsStr2Sql(productGroup),"",wfEnumDataSources.wfDataSourceData);
 						
 						// A prefix match on ProductGroupTree selects the group and all groups
 						// below it.
@@ -214,7 +214,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
             // Divisions are read before loading the valuation, but they are only used after
             // bSetValuation succeeds.
             rsDivisions = DataMethods.grsGetDBRecordset(oClientInfo, "DivisionID", "tdDivisions", "", "",
-                                                        "", wfEnumDataSources.wfCalcData);
+                                                        "", wfEnumDataSources.wfDataSourceData);
 
             oValuationParams.set_Prop("Add", true);
             oValuationParams.set_Prop("ChangeEK", true);

@@ -213,7 +213,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                     // nothing.
                     if (mlStockValuationPurchasePriceType == 0)
                     {
-                        bool isStock = DataMethods.gbGetDBValue(oClientInfo, "IsStock", "tdProducts p INNER JOIN tdProductTypes pt ON p.ProductType = pt.ProductTypeID", "p.ProductID=" + mlProductID, false, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                        bool isStock = DataMethods.gbGetDBValue(oClientInfo, "IsStock", "tdProducts p INNER JOIN tdProductTypes pt ON p.ProductType = pt.ProductTypeID", "p.ProductID=" + mlProductID, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (!isStock)
                             mlStockValuationPurchasePriceType = 1;
                     }
@@ -237,20 +237,20 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                     mlDivisionCount = oClientInfo.oSessionCache.glGetValue("Stock", "DivisionCount", "All", 1);
                 else
                 {
-                    mlDivisionCount = DataMethods.glGetDBCount(oClientInfo, "tdDivisions", "", "*", PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    mlDivisionCount = DataMethods.glGetDBCount(oClientInfo, "tdDivisions", "", "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     oClientInfo.oSessionCache.gbSetValue("Stock", "DivisionCount", "All", mlDivisionCount);
                 }
                 if (oClientInfo.oSessionCache.gbExistsValue("Stock", "DivisionDependency", DataTypeFunctions.gsCStr(mlProductID)))
                     mbDivisionDependency = DataTypeFunctions.gbCBool(oClientInfo.oSessionCache.glGetValue("Stock", "DivisionDependency", DataTypeFunctions.gsCStr(mlProductID)));
                 else
                 {
-                    mbDivisionDependency = DataMethods.gbGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + mlProductID, false, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    mbDivisionDependency = DataMethods.gbGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + mlProductID, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     oClientInfo.oSessionCache.gbSetValue("Stock", "DivisionDependency", DataTypeFunctions.gsCStr(mlProductID), mbDivisionDependency);
                 }
                 // Reads the old stock and prices before anything is written. Row DivisionNr 0 is
                 // the all-divisions total, and the row of the booking division fills the division
                 // figures. With no rows, all the old values stay 0.
-                Recordset rsOldValuation = DataMethods.grsGetDBRecordset(oClientInfo, "Stock, MeanPurchasePrice, DivisionNr,CalcPurchasePrice,CalcPurchasePrice2", "tdProductStockInfo", "ProductID=" + mlProductID + " AND VariantID=0", "", "DivisionNr", PublicEnums.wfEnumDataSources.wfSourceDefault);
+                Recordset rsOldValuation = DataMethods.grsGetDBRecordset(oClientInfo, "Stock, MeanPurchasePrice, DivisionNr,CalcPurchasePrice,CalcPurchasePrice2", "tdProductStockInfo", "ProductID=" + mlProductID + " AND VariantID=0", "", "DivisionNr", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rsOldValuation.EOF)
                 {
                     if (rsOldValuation.get_Fields("DivisionNr").lValue == 0)
@@ -309,7 +309,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                 // product level.
                 if (mlVariantID != 0)
                 {
-                    rsOldValuation = DataMethods.grsGetDBRecordset(oClientInfo, "Stock, MeanPurchasePrice, DivisionNr", "tdProductStockInfo", "ProductID=" + mlProductID + " AND VariantID=" + mlVariantID, "", "DivisionNr", PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    rsOldValuation = DataMethods.grsGetDBRecordset(oClientInfo, "Stock, MeanPurchasePrice, DivisionNr", "tdProductStockInfo", "ProductID=" + mlProductID + " AND VariantID=" + mlVariantID, "", "DivisionNr", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     mcOldMeanPurchasePriceAllDiv = 0.0m;
                     mcOldStockAllDiv = 0.0m;
                     mcOldMeanPurchasePriceDiv = 0.0m;
@@ -371,7 +371,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
         public bool bRecalcValuation(ClientInfo oClientInfo)
         {
             Recordset rsWarehouse;
-            rsWarehouse = DataMethods.grsGetDBRecordset(oClientInfo, "WarehouseID", "tdWarehouses", "", "", "", PublicEnums.wfEnumDataSources.wfSourceDefault);
+            rsWarehouse = DataMethods.grsGetDBRecordset(oClientInfo, "WarehouseID", "tdWarehouses", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsWarehouse.EOF)
             {
                 if (!bRecalcWarehouse(oClientInfo, rsWarehouse.get_Item("WarehouseID").lValue, -1))
@@ -408,16 +408,16 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                     lMainParentID = oClientInfo.oSessionCache.glGetValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(mlWarehouseID));
                 else
                 {
-                    lMainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + mlWarehouseID, 0, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    lMainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + mlWarehouseID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     oClientInfo.oSessionCache.gbSetValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(mlWarehouseID), lMainParentID);
                 }
                 // A warehouse without a main parent counts as its own parent.
                 if (lMainParentID == 0)
                     lMainParentID = mlWarehouseID;
                 if (lDivisionID == -1)
-                    rsWarehouses = DataMethods.grsGetDBRecordsetCache(oClientInfo, "DivisionID", "tdDivisions", "", "", "", PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    rsWarehouses = DataMethods.grsGetDBRecordsetCache(oClientInfo, "DivisionID", "tdDivisions", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 else
-                    rsWarehouses = DataMethods.grsGetDBRecordsetCache(oClientInfo, "DivisionID", "tdWarehouseDivisions", "(WarehouseID=" + mlWarehouseID + " OR WarehouseID=" + lMainParentID + ")", "", "", PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    rsWarehouses = DataMethods.grsGetDBRecordsetCache(oClientInfo, "DivisionID", "tdWarehouseDivisions", "(WarehouseID=" + mlWarehouseID + " OR WarehouseID=" + lMainParentID + ")", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (bWithParentProducts)
                     sSQL = "(w.WarehouseID=" + mlWarehouseID + " OR w.MainParentID=" + lMainParentID + ")";
@@ -425,7 +425,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                     sSQL = "w.WarehouseID=" + mlWarehouseID;
                 rsProducts = DataMethods.grsGetDBRecordset(oClientInfo, "ProductID,VariantID", "tdStockMain " +
                                 " INNER JOIN tdStockWarehouses ON tdStockMain.StockMainID = tdStockWarehouses.StockMainID " +
-                                " INNER JOIN tdWarehouses w ON tdStockWarehouses.WarehouseID = w.WarehouseID ", sSQL, "ProductID,VariantID", "", PublicEnums.wfEnumDataSources.wfSourceDefault);
+                                " INNER JOIN tdWarehouses w ON tdStockWarehouses.WarehouseID = w.WarehouseID ", sSQL, "ProductID,VariantID", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rsProducts.EOF)
                 {
                     mlProductID = rsProducts.get_Fields("ProductID").lValue;
@@ -528,7 +528,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                         " INNER JOIN tdWarehouses w ON sw.WarehouseID=w.WarehouseID",
                         "ProductID=@ProductID" + clsVariant + " AND EXISTS(SELECT wd.DivisionID FROM tdWarehouseDivisions wd " +
                         " WHERE wd.DivisionID=@Division " +
-                        "  AND (wd.WarehouseID=w.WarehouseID OR wd.WarehouseID=w.MainParentID))", qp, 0.0m, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                        "  AND (wd.WarehouseID=w.WarehouseID OR wd.WarehouseID=w.MainParentID))", qp, 0.0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 else
                 {
@@ -537,12 +537,12 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                         " INNER JOIN tdWarehouses w ON sw.WarehouseID=w.WarehouseID",
                         "ProductID=@ProductID" + clsVariant + " AND EXISTS(SELECT wd.DivisionID FROM tdWarehouseDivisions wd " +
                         " WHERE wd.DivisionID>0 " +
-                        "  AND (wd.WarehouseID=w.WarehouseID OR wd.WarehouseID=w.MainParentID))", qp, 0.0m, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                        "  AND (wd.WarehouseID=w.WarehouseID OR wd.WarehouseID=w.MainParentID))", qp, 0.0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 sWhere = "Stock=" + Str(cStock);
                 sWhere += ",MeanPurchasePrice=" + Str(mcMeanPurchasePrice);
                 sWhere += ",AverageStockPrice=" + Str(mcAverageStockPrice);
-                lBaseType = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                lBaseType = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 switch (lBaseType)
                 {
                     case wfEnumStockRevenueBase.wfStockRevenueBaseMeanPurchasePrice:
@@ -581,7 +581,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                 }
                 // A zero valuation price is replaced by the column the product's
                 // ReplaceNullValuation names. Rows that already have a price keep it.
-                mnReplaceNullValuation = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "ReplaceNullValuation", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                mnReplaceNullValuation = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "ReplaceNullValuation", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 switch (mnReplaceNullValuation)
                 {
                     case wfEnumStockRevenueBase.wfStockRevenueBaseMeanPurchasePrice:
@@ -655,15 +655,15 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                     lMainParentID = oClientInfo.oSessionCache.glGetValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(mlWarehouseID));
                 else
                 {
-                    lMainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + mlWarehouseID, 0, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    lMainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + mlWarehouseID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     oClientInfo.oSessionCache.gbSetValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(mlWarehouseID), lMainParentID);
                 }
-                rsDivision = DataMethods.grsGetDBRecordsetCache(oClientInfo, "DivisionID", "tdWarehouseDivisions", "(WarehouseID=" + mlWarehouseID + " OR WarehouseID=" + lMainParentID + ") AND DivisionID <> " + mlDivisionNr, "", "", PublicEnums.wfEnumDataSources.wfSourceDefault);
+                rsDivision = DataMethods.grsGetDBRecordsetCache(oClientInfo, "DivisionID", "tdWarehouseDivisions", "(WarehouseID=" + mlWarehouseID + " OR WarehouseID=" + lMainParentID + ") AND DivisionID <> " + mlDivisionNr, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rsDivision.EOF)
                 {
                     // The figures of each division are reloaded or reset to 0, so values from the
                     // previous division or from the booking division cannot leak into this one.
-                    rsValuation = DataMethods.grsGetDBRecordset(oClientInfo, "Stock, MeanPurchasePrice, DivisionNr,AveragePurchasePrice,CalcPurchasePrice,CalcPurchasePrice2,AverageStockPrice,LastPurchasePrice,LastManufacturingPrice,AverageManufacturingPrice", "tdProductStockInfo", "ProductID=" + mlProductID + " AND DivisionNr=" + rsDivision.get_Fields("DivisionID").lValue + " AND VariantID= " + lVariantID, "", "DivisionNr", PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    rsValuation = DataMethods.grsGetDBRecordset(oClientInfo, "Stock, MeanPurchasePrice, DivisionNr,AveragePurchasePrice,CalcPurchasePrice,CalcPurchasePrice2,AverageStockPrice,LastPurchasePrice,LastManufacturingPrice,AverageManufacturingPrice", "tdProductStockInfo", "ProductID=" + mlProductID + " AND DivisionNr=" + rsDivision.get_Fields("DivisionID").lValue + " AND VariantID= " + lVariantID, "", "DivisionNr", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!rsValuation.EOF)
                     {
                         mcOldMeanPurchasePriceDiv = rsValuation.get_Fields("MeanPurchasePrice").cValue;
@@ -730,7 +730,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                         if (!mbLeaveAverageStockPrice)
                             sWhere += ",AverageStockPrice=" + Str(mcAverageStockPrice);
                     }
-                    wfEnumStockRevenueBase lRevenueBase = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    wfEnumStockRevenueBase lRevenueBase = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     switch (lRevenueBase)
                     {
                         case wfEnumStockRevenueBase.wfStockRevenueBaseMeanPurchasePrice:
@@ -816,7 +816,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                             return false;
                         }
                     }
-                    mnReplaceNullValuation = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "ReplaceNullValuation", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    mnReplaceNullValuation = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "ReplaceNullValuation", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     switch (mnReplaceNullValuation)
                     {
                         case wfEnumStockRevenueBase.wfStockRevenueBaseMeanPurchasePrice:
@@ -914,8 +914,8 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                 bFromJournal = (mlStockValuationPurchasePriceType == 0);
                 if (!bFromJournal)
                 {
-                    DateTime dtLastProduction = DataMethods.gdtGetDBValue(oClientInfo, "top 1 tdStockJournalMain.MovementDate", sTablesStock, sClause.gsClauseAnd("tdStockSessionPos.ReferenceEntity = 'BasicProductionOrders'") + " order by tdStockJournalMain.MovementDate Desc, tdStockSessionPos.PosID Desc", new DateTime(0L), PublicEnums.wfEnumDataSources.wfSourceDefault);
-                    DateTime dtLastPurchase = DataMethods.gdtGetDBValue(oClientInfo, "top 1 sd.PurchaseDate", sTablesPurchase, sClausePurchase + " ORDER BY sd.PurchaseDate DESC, sd.OrderPosID DESC", new DateTime(0L), PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    DateTime dtLastProduction = DataMethods.gdtGetDBValue(oClientInfo, "top 1 tdStockJournalMain.MovementDate", sTablesStock, sClause.gsClauseAnd("tdStockSessionPos.ReferenceEntity = 'BasicProductionOrders'") + " order by tdStockJournalMain.MovementDate Desc, tdStockSessionPos.PosID Desc", new DateTime(0L), PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    DateTime dtLastPurchase = DataMethods.gdtGetDBValue(oClientInfo, "top 1 sd.PurchaseDate", sTablesPurchase, sClausePurchase + " ORDER BY sd.PurchaseDate DESC, sd.OrderPosID DESC", new DateTime(0L), PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // An empty date from either query counts as no record. A production entry with
                     // no purchase picks the journal.
                     if (DataTypeFunctions.gbDate(dtLastProduction))
@@ -927,9 +927,9 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                     }
                 }
                 if (bFromJournal)
-                    mcLastPurchasePrice = DataMethods.gcGetDBValue(oClientInfo, "top 1 tdStockJournalMain.Price", sTablesStock, sClause + " order by tdStockJournalMain.MovementDate Desc, tdStockSessionPos.PosID Desc", 0.0m, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    mcLastPurchasePrice = DataMethods.gcGetDBValue(oClientInfo, "top 1 tdStockJournalMain.Price", sTablesStock, sClause + " order by tdStockJournalMain.MovementDate Desc, tdStockSessionPos.PosID Desc", 0.0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 else
-                    mcLastPurchasePrice = DataMethods.gcGetDBValue(oClientInfo, "top 1 (sd.TurnOver/sd.Quantity)", sTablesPurchase, sClausePurchase + " ORDER BY sd.PurchaseDate DESC, sd.OrderPosID DESC", 0.0m, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    mcLastPurchasePrice = DataMethods.gcGetDBValue(oClientInfo, "top 1 (sd.TurnOver/sd.Quantity)", sTablesPurchase, sClausePurchase + " ORDER BY sd.PurchaseDate DESC, sd.OrderPosID DESC", 0.0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 return true;
             }
             catch (Exception ex)
@@ -982,7 +982,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                 }
 
 
-                rsTmp = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(WarehouseQuantity * Price) as SumPrice, sum(WarehouseQuantity) as Quantity", sTablesStock, sClauseStock, "", "", PublicEnums.wfEnumDataSources.wfSourceDefault);
+                rsTmp = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(WarehouseQuantity * Price) as SumPrice, sum(WarehouseQuantity) as Quantity", sTablesStock, sClauseStock, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (DataTypeFunctions.IsDBNull(rsTmp.get_Fields("Quantity").Value))
                 {
                     mcAverageStockPrice = 0.0m;
@@ -1063,7 +1063,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                 // purchases come from the statistics below.
                 if (!bGetJournal)
                     sClauseJournal = sClauseJournal.gsClauseAnd("tdStockSessionPos.ReferenceEntity = 'BasicProductionOrders'");
-                rsTmp = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(tdStockJournalWarehouse.QuantityAdded * tdStockJournalMain.Price) as SumPrice, sum(tdStockJournalWarehouse.QuantityAdded) as Quantity", sTablesJournal, sClauseJournal, "", "", PublicEnums.wfEnumDataSources.wfSourceDefault);
+                rsTmp = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(tdStockJournalWarehouse.QuantityAdded * tdStockJournalMain.Price) as SumPrice, sum(tdStockJournalWarehouse.QuantityAdded) as Quantity", sTablesJournal, sClauseJournal, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sDebug = sDebug + "RecordSet" + StringFunctions.vbCrLf();
                 if (!rsTmp.EOF)
                 {
@@ -1115,7 +1115,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                     s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDate", 0);
                     if (DataTypeFunctions.gbDate(s))
                         sClauseJournal += " AND sd.PurchaseDate >= " + DataTools.gsDate2Sql(s);
-                    rsTmp = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(sd.TurnOver) as SumPrice, sum(sd.Quantity) as Quantity", sTablesJournal, sClauseJournal, "", "", PublicEnums.wfEnumDataSources.wfSourceDefault);
+                    rsTmp = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(sd.TurnOver) as SumPrice, sum(sd.Quantity) as Quantity", sTablesJournal, sClauseJournal, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     sDebug = sDebug + "RecordSet" + StringFunctions.vbCrLf();
                     if (!rsTmp.EOF)
                     {
@@ -1220,7 +1220,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                     {
                         // The CalcPrice and CalcPrice2 cases also make the update copy the column
                         // directly, because mnReplaceType is checked when the SET clause is built.
-                        mnReplaceType = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "ReplaceMeanPurchasePrice", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                        mnReplaceType = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "ReplaceMeanPurchasePrice", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         switch (mnReplaceType)
                         {
                             case wfEnumStockRevenueBase.wfStockRevenueBaseAveragePurchasePrice:
@@ -1319,8 +1319,8 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                     }
                     if ((bChangeRequired || bPriceChange))
                     {
-                        mnReplaceType = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "ReplaceMeanPurchasePrice", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfSourceDefault);
-                        mnReplaceNullValuation = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "ReplaceNullValuation", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                        mnReplaceType = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "ReplaceMeanPurchasePrice", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        mnReplaceNullValuation = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "ReplaceNullValuation", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         switch (mnReplaceType)
                         {
                             case wfEnumStockRevenueBase.wfStockRevenueBaseAveragePurchasePrice:
@@ -1424,7 +1424,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                     sClauseStock += " order by tdStockJournalMain.MovementDate Desc, tdStockSessionPos.PosID Desc";
                 else
                     sClauseStock = sClauseStock + " AND tdStockJournalMain.DivisionNr = " + mlDivisionNr + " order by tdStockJournalMain.MovementDate Desc, tdStockSessionPos.PosID Desc";
-                mcLastManufacturingPrice = DataMethods.gcGetDBValue(oClientInfo, "top 1 tdStockJournalMain.Price", sTablesStock, sClauseStock, 0, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                mcLastManufacturingPrice = DataMethods.gcGetDBValue(oClientInfo, "top 1 tdStockJournalMain.Price", sTablesStock, sClauseStock, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 return true;
             }
             catch (Exception ex)
@@ -1465,7 +1465,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                 s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDate", 0);
                 if (DataTypeFunctions.gbDate(s))
                     sClauseStock += " AND tdStockJournalMain.MovementDate >= " + DataTools.gsDate2Sql(s);
-                rsTmp = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(tdStockJournalWarehouse.QuantityAdded * tdStockJournalMain.Price) as SumPrice, sum(tdStockJournalWarehouse.QuantityAdded) as Quantity", sTablesStock, sClauseStock, "", "", PublicEnums.wfEnumDataSources.wfSourceDefault);
+                rsTmp = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(tdStockJournalWarehouse.QuantityAdded * tdStockJournalMain.Price) as SumPrice, sum(tdStockJournalWarehouse.QuantityAdded) as Quantity", sTablesStock, sClauseStock, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (DataTypeFunctions.IsDBNull(rsTmp.get_Fields("Quantity").Value))
                 {
                     mcAverageManufacturingPrice = 0.0m;
@@ -1492,7 +1492,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
         {
             Recordset rsDivision;
             string sWhere, sSQL;
-            rsDivision = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductStockInfo", "DivisionNr=0 " + " AND ProductID=" + mlProductID + " AND VariantID=" + lVariantID, "", "", PublicEnums.wfEnumDataSources.wfSourceDefault);
+            rsDivision = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductStockInfo", "DivisionNr=0 " + " AND ProductID=" + mlProductID + " AND VariantID=" + lVariantID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (rsDivision.EOF)
                 return true;
             while (!rsDivision.EOF)
@@ -1548,13 +1548,13 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
             string sCurrencyUnit;
             decimal cQuantity = 1;
 
-            rsProduct = DataMethods.grsGetDBRecordset(oClientInfo, "MainSupplier", "tdProducts", "ProductID=" + lProductID, "", "", PublicEnums.wfEnumDataSources.wfSourceDefault);
+            rsProduct = DataMethods.grsGetDBRecordset(oClientInfo, "MainSupplier", "tdProducts", "ProductID=" + lProductID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!rsProduct.EOF)
                 lSupplier = rsProduct.get_Item("MainSupplier").lValue;
             if (lSupplier == 0)
                 return 0.0m;
             rsProduct = null;
-            rsProduct = DataMethods.grsGetDBRecordset(oClientInfo, "taxation,taxeucountry", "tdSuppliers", "SupplierID=" + lSupplier, "", "", PublicEnums.wfEnumDataSources.wfSourceDefault);
+            rsProduct = DataMethods.grsGetDBRecordset(oClientInfo, "taxation,taxeucountry", "tdSuppliers", "SupplierID=" + lSupplier, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!rsProduct.EOF)
             {
                 lTaxation = rsProduct.get_Item("taxation").lValue;
@@ -1564,7 +1564,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
             sCurrencyUnit = Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod);
             lTaxGroupID = Tax.glGetTaxGroup(oClientInfo, false, lProductID, lTaxation, sEUCountry);
             lTaxKey = Tax.glGetTaxKey(oClientInfo, lTaxGroupID, sEUCountry, oClientInfo.oClientProperties.dtBookingDate);
-            decimal cPriceUnit = DataMethods.gcGetDBValue(oClientInfo, "PriceUnit", "tdProductSuppliers", "SupplierID=" + lSupplier + " AND ProductID=" + lProductID, 0.0m, PublicEnums.wfEnumDataSources.wfSourceDefault);
+            decimal cPriceUnit = DataMethods.gcGetDBValue(oClientInfo, "PriceUnit", "tdProductSuppliers", "SupplierID=" + lSupplier + " AND ProductID=" + lProductID, 0.0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (cPriceUnit == 0.0m)
                 cPriceUnit = 1.0m;
             int lCreateProductSupplier = 4;
@@ -1592,7 +1592,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                 return 0.0m;
             if (lVariantID != 0)
             {
-                bVariant = DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.wfSourceDefault) != 0;
+                bVariant = DataMethods.glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
                 if (!bVariant)
                     lVariantID = 0;
             }
@@ -1602,12 +1602,12 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
             }
             sWhere = "ProductID=" + lProductID + " AND VariantID=" + lVariantID;
             if (lDivisionNr != 0)
-                bDivisionDependency = DataMethods.glGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.wfSourceDefault) != 0;
+                bDivisionDependency = DataMethods.glGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
             if (bDivisionDependency)
                 sWhere = sWhere + " AND DivisionNr=" + lDivisionNr;
             else
                 sWhere += " AND DivisionNr=0";
-            decimal cValue = DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", sWhere, 0.0m, PublicEnums.wfEnumDataSources.wfSourceDefault);
+            decimal cValue = DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", sWhere, 0.0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
             return cValue;
         }
 
@@ -1706,15 +1706,15 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
             }
 
             sWhereClause = "DivisionNr=" + lDivisionNr + " AND ProductID=" + lProductID + " AND VariantID=" + lMainVariantID;
-            cWarehouseQuantity = DataMethods.gcGetDBValue(oClientInfo, "Stock", "tdProductStockInfo", sWhereClause, 0.0m, PublicEnums.wfEnumDataSources.wfSourceDefault);
+            cWarehouseQuantity = DataMethods.gcGetDBValue(oClientInfo, "Stock", "tdProductStockInfo", sWhereClause, 0.0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (cWarehouseQuantity <= 0)
                 return 0;
-            cMeanPurchasePrice = DataMethods.gcGetDBValue(oClientInfo, "MeanPurchasePrice", "tdProductStockInfo", sWhereClause, 0.0m, PublicEnums.wfEnumDataSources.wfSourceDefault);
+            cMeanPurchasePrice = DataMethods.gcGetDBValue(oClientInfo, "MeanPurchasePrice", "tdProductStockInfo", sWhereClause, 0.0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Sorted newest first so that the first loop undoes later movements before it reaches
             // the edited entry. The second loop relies on MovePrevious to replay them in the order
             // they were booked.
-            rsTemp = DataMethods.grsGetDBRecordset(oClientInfo, "sjw.QuantityAdded, sjw.QuantityRemoved, sjw.JournalWarehouseID, sjm.Price, smt.TransferWarehouse, smt.AddPosition", sTables, sClause.gsClauseAnd("sjw.JournalWarehouseID>=" + lJournalWarehouseID), "", "sjw.JournalWarehouseID DESC", PublicEnums.wfEnumDataSources.wfSourceDefault);
+            rsTemp = DataMethods.grsGetDBRecordset(oClientInfo, "sjw.QuantityAdded, sjw.QuantityRemoved, sjw.JournalWarehouseID, sjm.Price, smt.TransferWarehouse, smt.AddPosition", sTables, sClause.gsClauseAnd("sjw.JournalWarehouseID>=" + lJournalWarehouseID), "", "sjw.JournalWarehouseID DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsTemp.EOF)
             {
                 if (rsTemp.get_Item("JournalWarehouseID").lValue == lJournalWarehouseID)
@@ -1825,7 +1825,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                 qp.AddParamCurr("Price", oValuation.mcAverageStockPrice);
                 DataMethods2.glDBUpdatePQ(oClientInfo, "tdProductStockInfo", sUpdate, sUpdateClause, qp);
             }
-            Recordset rsTmp = DataMethods.grsGetDBRecordset(oClientInfo, "DivisionID", "tdDivisions", "", "", "DivisionID", PublicEnums.wfEnumDataSources.wfSourceDefault);
+            Recordset rsTmp = DataMethods.grsGetDBRecordset(oClientInfo, "DivisionID", "tdDivisions", "", "", "DivisionID", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsTmp.EOF)
             {
                 int lDivision = rsTmp.get_Item(0).lValue;
@@ -1884,7 +1884,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
         {
             try
             {
-                Recordset rsStockProp = DataMethods.grsGetDBRecordsetCache(oClientInfo, "PropertyName,PropertyValue", "tdStockProperties", "", "", "", PublicEnums.wfEnumDataSources.wfSourceDefault);
+                Recordset rsStockProp = DataMethods.grsGetDBRecordsetCache(oClientInfo, "PropertyName,PropertyValue", "tdStockProperties", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rsStockProp.EOF)
                 {
                     switch (rsStockProp.get_Item("PropertyName").sValue)
@@ -2060,7 +2060,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                             sWhere += ",AverageStockPrice=" + Str(mcAverageStockPrice);
                     }
                 }
-                lRevenueBase = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                lRevenueBase = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "RevenueBase", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // For most bases the valuation price changes only when the figure it follows was
                 // recalculated in this booking.
                 switch (lRevenueBase)
@@ -2163,7 +2163,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                         return false;
                     }
                 }
-                mnReplaceNullValuation = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "ReplaceNullValuation", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfSourceDefault);
+                mnReplaceNullValuation = (wfEnumStockRevenueBase)DataMethods.glGetDBValue(oClientInfo, "ReplaceNullValuation", "tdProducts", "ProductID=" + mlProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 switch (mnReplaceNullValuation)
                 {
                     case wfEnumStockRevenueBase.wfStockRevenueBaseMeanPurchasePrice:

@@ -33,7 +33,7 @@ Partial Public Class StockVariant
             gbGetVariantStatus = True
 
             rs = grsGetDBRecordset(oClientInfo, "*", "tdProductVariants", "ProductID=" & lProductID & " AND VariantID=" & lVariantID,
-                                   , , wfEnumDataSources.wfAll)
+                                   , , wfEnumDataSources.wfDataSourceData)
 
             If Not rs.EOF Then
                 If bDate Then
@@ -83,7 +83,7 @@ Partial Public Class StockVariant
                 ' on and the product has other variant rows. A product with no variant rows at
                 ' all stays valid.
                 If gbGetGeneralProperty(oClientInfo, "NonExistingVariantsAreExpired") Then
-                    If gbDBExists(oClientInfo, "VariantID", "tdProductVariants", "ProductID=" & lProductID, wfEnumDataSources.wfAll) Then
+                    If gbDBExists(oClientInfo, "VariantID", "tdProductVariants", "ProductID=" & lProductID, wfEnumDataSources.wfDataSourceData) Then
                         gbGetVariantStatus = False
                     End If
                 End If
@@ -114,19 +114,19 @@ Partial Public Class StockVariant
             Select Case lType
                 Case wfEnumBasesystemTypes.wfPriceListPrice
                     rs = grsGetDBRecordset(oClientInfo, "Price", "tdPriceListProducts", "ProductID=" & lProductID & " AND VariantID=" &
-                                           lVariantID & " AND PriceListID=" & lAddID & " AND Quantity=0", , , wfEnumDataSources.wfAll)
+                                           lVariantID & " AND PriceListID=" & lAddID & " AND Quantity=0", , , wfEnumDataSources.wfDataSourceData)
                 Case wfEnumBasesystemTypes.wfSupplierPrice
                     rs = grsGetDBRecordset(oClientInfo, "Price", "tdProductSupplierPrices", "ProductID=" & lProductID & " AND " &
-                                           "VariantID=" & lVariantID & " AND Quantity=0 AND SupplierID=" & lAddID, , , wfEnumDataSources.wfAll)
+                                           "VariantID=" & lVariantID & " AND Quantity=0 AND SupplierID=" & lAddID, , , wfEnumDataSources.wfDataSourceData)
                 Case wfEnumBasesystemTypes.wfCustomerSpecialPrice
                     rs = grsGetDBRecordset(oClientInfo, "Price", "tdProductCustomerPrices", "ProductID=" & lProductID & " AND " &
-                                     "VariantID=" & lVariantID & " AND Quantity=0 AND CustomerID=" & lAddID, , , wfEnumDataSources.wfAll)
+                                     "VariantID=" & lVariantID & " AND Quantity=0 AND CustomerID=" & lAddID, , , wfEnumDataSources.wfDataSourceData)
                 Case wfEnumBasesystemTypes.wfProjectPrice
                     rs = grsGetDBRecordset(oClientInfo, "Price", "tdProductProjectPrices", "ProductID=" & lProductID & " AND " &
-                                           "VariantID=" & lVariantID & " AND Quantity=0 AND ProjectID=" & lAddID, , , wfEnumDataSources.wfAll)
+                                           "VariantID=" & lVariantID & " AND Quantity=0 AND ProjectID=" & lAddID, , , wfEnumDataSources.wfDataSourceData)
                 Case wfEnumBasesystemTypes.wfSupplierProjectPrice
                     rs = grsGetDBRecordset(oClientInfo, "Price", "tdSupplierProjectProductPrices", "ProductID=" & lProductID & " AND " &
-                                           "VariantID=" & lVariantID & " AND Quantity=0 AND SupplierProjectID=" & lAddID, , , wfEnumDataSources.wfAll)
+                                           "VariantID=" & lVariantID & " AND Quantity=0 AND SupplierProjectID=" & lAddID, , , wfEnumDataSources.wfDataSourceData)
                 Case Else
                     oClientInfo.LogSysEvent("wfStockVariants11.StockVariant.gcGetVariantPrice - unbekannter Typ:" & lType)
                     gcGetVariantPrice = 0.0#
@@ -165,19 +165,19 @@ Partial Public Class StockVariant
             Select Case lType
                 Case wfEnumBasesystemTypes.wfDiscountListDiscount
                     rs = grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountListProducts", "ProductID=" & lProductID & " AND VariantID=" &
-                                           lVariantID & "AND DiscountListID=" & lAddID & " AND Quantity=0", , , wfEnumDataSources.wfAll)
+                                           lVariantID & "AND DiscountListID=" & lAddID & " AND Quantity=0", , , wfEnumDataSources.wfDataSourceData)
                 Case wfEnumBasesystemTypes.wfSupplierPrice
                     rs = grsGetDBRecordset(oClientInfo, "Discount", "tdProductSupplierDiscounts", "ProductID=" & lProductID & " AND " &
-                                           "VariantID=" & lVariantID & " AND Quantity=0 AND SupplierID=" & lAddID, , , wfEnumDataSources.wfAll)
+                                           "VariantID=" & lVariantID & " AND Quantity=0 AND SupplierID=" & lAddID, , , wfEnumDataSources.wfDataSourceData)
                 Case wfEnumBasesystemTypes.wfCustomerSpecialPrice
                     rs = grsGetDBRecordset(oClientInfo, "Discount", "tdProductCustomerDiscounts", "ProductID=" & lProductID & " AND " &
-                                     "VariantID=" & lVariantID & " AND Quantity=0 AND CustomerID=" & lAddID, , , wfEnumDataSources.wfAll)
+                                     "VariantID=" & lVariantID & " AND Quantity=0 AND CustomerID=" & lAddID, , , wfEnumDataSources.wfDataSourceData)
                 Case wfEnumBasesystemTypes.wfProjectPrice
                     rs = grsGetDBRecordset(oClientInfo, "Discount", "tdProductProjectDiscounts", "ProductID=" & lProductID & " AND " &
-                                           "VariantID=" & lVariantID & " AND Quantity=0 AND ProjectID=" & lAddID, , , wfEnumDataSources.wfAll)
+                                           "VariantID=" & lVariantID & " AND Quantity=0 AND ProjectID=" & lAddID, , , wfEnumDataSources.wfDataSourceData)
                 Case wfEnumBasesystemTypes.wfSupplierProjectPrice
                     rs = grsGetDBRecordset(oClientInfo, "Discount", "tdSupplierProjectProductDiscounts", "ProductID=" & lProductID & " AND " &
-                                           "VariantID=" & lVariantID & " AND Quantity=0 AND SupplierProjectID=" & lAddID, , , wfEnumDataSources.wfAll)
+                                           "VariantID=" & lVariantID & " AND Quantity=0 AND SupplierProjectID=" & lAddID, , , wfEnumDataSources.wfDataSourceData)
                 Case Else
                     oClientInfo.LogSysEvent("wfStockVariants11.StockVariant.gcGetVariantPrice - unbekannter Typ:" & lType)
                     gcGetVariantDiscount = 0.0#
@@ -202,12 +202,12 @@ Partial Public Class StockVariant
     ''' </summary>
     Shared Function gcGetVariantStockNotification(ByVal oClientInfo As ClientInfo, ByVal lProductID As Integer, ByVal lVariantID As Integer) As Decimal
         Return gcGetDBValue(oClientInfo, "StockNotification", "tdProductVariants", "ProductID=" & lProductID & " AND VariantID=" & lVariantID,
-                       0.0#, wfEnumDataSources.wfAll)
+                       0.0#, wfEnumDataSources.wfDataSourceData)
     End Function
 
     Shared Function gcGetVariantStockNotificationMax(ByVal oClientInfo As ClientInfo, ByVal lProductID As Integer, ByVal lVariantID As Integer) As Decimal
         Return gcGetDBValue(oClientInfo, "StockNotificationMax", "tdProductVariants", "ProductID=" & lProductID & " AND VariantID=" & lVariantID,
-                       0.0#, wfEnumDataSources.wfAll)
+                       0.0#, wfEnumDataSources.wfDataSourceData)
     End Function
 
 
@@ -220,7 +220,7 @@ Partial Public Class StockVariant
             gcGetVariantStockNotificationDiv = gcGetVariantStockNotification(oClientInfo, lProductID, lVariantID)
         Else
             gcGetVariantStockNotificationDiv = gcGetDBValue(oClientInfo, "StockNotification", "tdProductStockNotifications",
-                                                            "ProductID=" & lProductID & " AND VariantID=" & lVariantID & " AND DivisionNr=" & lDivisionNr, 0.0#, wfEnumDataSources.wfAll)
+                                                            "ProductID=" & lProductID & " AND VariantID=" & lVariantID & " AND DivisionNr=" & lDivisionNr, 0.0#, wfEnumDataSources.wfDataSourceData)
         End If
     End Function
 
@@ -232,7 +232,7 @@ Partial Public Class StockVariant
             gcGetVariantStockNotificationMaxDiv = gcGetVariantStockNotificationMax(oClientInfo, lProductID, lVariantID)
         Else
             gcGetVariantStockNotificationMaxDiv = gcGetDBValue(oClientInfo, "StockNotificationMax", "tdProductStockNotifications",
-                                                            "ProductID=" & lProductID & " AND VariantID=" & lVariantID & " AND DivisionNr=" & lDivisionNr, 0.0#, wfEnumDataSources.wfAll)
+                                                            "ProductID=" & lProductID & " AND VariantID=" & lVariantID & " AND DivisionNr=" & lDivisionNr, 0.0#, wfEnumDataSources.wfDataSourceData)
         End If
     End Function
     ''' <summary>
@@ -252,7 +252,7 @@ Partial Public Class StockVariant
             cp.AddParam("VariantID", lVariantID)
 
             rs = gfrsGetFastRecordsetPQ(oClientInfo, "ValidFrom,ValidTo", "tdProductVariants", "ProductID=@ProductID" &
-                                            " AND VariantID=@VariantID", cp, "", "", wfEnumDataSources.wfAll)
+                                            " AND VariantID=@VariantID", cp, "", "", wfEnumDataSources.wfDataSourceData)
             If rs.EOF Then
                 'Wenn die Variante nicht mehr existiert, dann wird der Platzhalter zurückgegeben 
                 Return "_"

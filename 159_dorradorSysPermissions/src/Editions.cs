@@ -2,7 +2,7 @@ using System;
 using dorrador.Sys.Data;
 using dorrador.Sys.License;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using DataMethods = dorrador.Sys.Data.DataMethods;
 
 namespace dorrador.Sys.Permissions

@@ -1,8 +1,5 @@
 using System;
 using dorrador.Sys.Data;
-using dorrador.Sys.DataObjects;
-using dorrador.Sys.DefaultObjects;
-using dorrador.Sys.resources;
 using dorrador.Sys.Tools;
 
 

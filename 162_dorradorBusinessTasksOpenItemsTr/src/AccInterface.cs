@@ -33,15 +33,15 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			bool bRet = false;
 			if (oTransfer == null)
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Verarbeiten der Buchung: Schnittstelle nicht initialisiert"), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Verarbeiten der Buchung: Schnittstelle nicht initialisiert"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return false;
 			}
 			int lItemType;
 			int lItemID;
-			Recordset oRS = DataMethods.grsGetDBRecordset(oClientInfo, "ItemType,ItemID", "tdTransferAccounting", "TransferID=" + lTransferID, "", "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+			Recordset oRS = DataMethods.grsGetDBRecordset(oClientInfo, "ItemType,ItemID", "tdTransferAccounting", "TransferID=" + lTransferID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (oRS.EOF)
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Verarbeiten der Buchung: TransferID ungültig"), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Verarbeiten der Buchung: TransferID ungültig"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return false;
 			}
 			else
@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			if (oTransfer == null)
 			{
 				if (!mbStoreFiles(oClientInfo))
-					oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Sichern der Ausgabedateien."), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+					oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Sichern der Ausgabedateien."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 			}
 			else
 			{
@@ -99,19 +99,19 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			// ApplicationID for the file groups.
 			oTransfer.lAppType = 6;
 			oTransfer.lDivisionNr = lDivisionNr;
-			oTransfer.bTaxAutomatic = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='TaxAutomatic' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfSqlDatabase) != 0;
-			oTransfer.bCashDiscountAutomatic = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='CashDiscountAutomatic' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfSqlDatabase) != 0;
-			oTransfer.bSplitCostCenters = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='SplitCostCenters' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfSqlDatabase) != 0;
-			oTransfer.bUseForeignCurrency = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='UseForeignCurrency' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfSqlDatabase) != 0;
-			oTransfer.bPaymentNoTaxKey = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='PaymentNoTaxKey' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfSqlDatabase) != 0;
-			oTransfer.bAddOrderDate = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='AddOrderDate' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfSqlDatabase) != 0;
-			oTransfer.bAddOPNumber = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='AddOPNumber' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfSqlDatabase) != 0;
-			oTransfer.sAsciiDateFormat = DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='AsciiDateFormat' AND DivisionNr=" + lDivisionNr, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
-			oTransfer.sBookingTextSales = DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingTextSales' AND DivisionNr=" + lDivisionNr, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
-			oTransfer.sBookingTextPurchase = DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingTextPurchase' AND DivisionNr=" + lDivisionNr, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
-			oTransfer.bUseDefaultAccountOnEmptyRevenueCodes = DataMethods.gbGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='UseDefaultAccountOnEmptyRevenueCodes' AND DivisionNr=" + lDivisionNr, false, PublicEnums.wfEnumDataSources.wfSqlDatabase);
-			oTransfer.bAddPaymentCond = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='AddPaymentCond' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfSqlDatabase) != 0;
-			oTransfer.sDecimalSign = DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='DecimalSign' AND DivisionNr=" + lDivisionNr, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+			oTransfer.bTaxAutomatic = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='TaxAutomatic' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
+			oTransfer.bCashDiscountAutomatic = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='CashDiscountAutomatic' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
+			oTransfer.bSplitCostCenters = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='SplitCostCenters' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
+			oTransfer.bUseForeignCurrency = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='UseForeignCurrency' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
+			oTransfer.bPaymentNoTaxKey = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='PaymentNoTaxKey' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
+			oTransfer.bAddOrderDate = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='AddOrderDate' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
+			oTransfer.bAddOPNumber = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='AddOPNumber' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
+			oTransfer.sAsciiDateFormat = DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='AsciiDateFormat' AND DivisionNr=" + lDivisionNr, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+			oTransfer.sBookingTextSales = DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingTextSales' AND DivisionNr=" + lDivisionNr, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+			oTransfer.sBookingTextPurchase = DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='BookingTextPurchase' AND DivisionNr=" + lDivisionNr, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+			oTransfer.bUseDefaultAccountOnEmptyRevenueCodes = DataMethods.gbGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='UseDefaultAccountOnEmptyRevenueCodes' AND DivisionNr=" + lDivisionNr, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
+			oTransfer.bAddPaymentCond = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='AddPaymentCond' AND DivisionNr=" + lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
+			oTransfer.sDecimalSign = DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='DecimalSign' AND DivisionNr=" + lDivisionNr, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			return oTransfer;
 		}
 
@@ -154,12 +154,12 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			}
 			if (!DataTypeFunctions.gbDate(dtDateFrom) || !DataTypeFunctions.gbDate(dtDateTo))
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Keine gültige Datumsangabe."), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Keine gültige Datumsangabe."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return false;
 			}
 			else if (!DataTypeFunctions.Year(dtDateFrom).Equals(DataTypeFunctions.Year(dtDateTo)))
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Buchungs-Übergaben können nicht jahresübergreifend vorgenommen werden."), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Buchungs-Übergaben können nicht jahresübergreifend vorgenommen werden."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return false;
 			}
 			// The file is created or overwritten on the first batch and appended on every later
@@ -170,7 +170,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 				oTransferData.oStream = FileSystem.AppendTextFile(oTransferData.sFilePath + sFileName);
 			if (object.ReferenceEquals(oTransferData.oStream, null))
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Erzeugen der Ausgabedatei."), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Erzeugen der Ausgabedatei."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return false;
 			}
 			return true;
@@ -185,10 +185,10 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			Recordset oRS;
 			FastString oString;
 			clsTransfer oTransferData = (clsTransfer)oTransfer;
-			oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAddresses a INNER JOIN tdCustomers c ON a.AddressID=c.AddressID", "CustomerID=" + lCustomerID, "", "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+			oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAddresses a INNER JOIN tdCustomers c ON a.AddressID=c.AddressID", "CustomerID=" + lCustomerID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (oRS.EOF)
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Ermitteln von Kunde") + " " + lCustomerID, "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Ermitteln von Kunde") + " " + lCustomerID, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return false;
 			}
 			oString = new FastString();
@@ -210,10 +210,10 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			Recordset oRS;
 			FastString oString;
 			clsTransfer oTransferData = (clsTransfer)oTransfer;
-			oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAddresses a INNER JOIN tdSuppliers c ON a.AddressID=c.AddressID", "SupplierID=" + lSupplierID, "", "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+			oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAddresses a INNER JOIN tdSuppliers c ON a.AddressID=c.AddressID", "SupplierID=" + lSupplierID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (oRS.EOF)
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Ermitteln von Lieferant") + " " + lSupplierID, "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Ermitteln von Lieferant") + " " + lSupplierID, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return false;
 			}
 			oString = new FastString();
@@ -351,13 +351,13 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			oSalesOrder = new SalesOrder();
 			if (!oSalesOrder.gbLoad(oClientInfo, lOrderID, false))
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Lesen des Belegs $1").Replace("$1", Convert.ToString(lOrderID)), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Lesen des Belegs $1").Replace("$1", Convert.ToString(lOrderID)), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return null;
 			}
 			// The column name is used exactly as written here. Its values decide the text and
 			// sign: 1 is a credit note, 2 a cancellation, -3 and -4 are down-payment and final
 			// invoices.
-			int lOrderType = DataMethods.glGetDBValue(oClientInfo, "Fincancials", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType", 0), 0, PublicEnums.wfEnumDataSources.wfSqlDatabase);
+			int lOrderType = DataMethods.glGetDBValue(oClientInfo, "Fincancials", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType", 0), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			string sText1;
 			switch (lOrderType)
 			{
@@ -388,7 +388,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 				// first two characters.
 				if (sText1.Contains("$10"))
 				{
-					sText1 = StringFunctions.Replace(sText1, "$10", oSalesOrder.oMember.get_lProp("ProjectID", 0) > 0 ? DataMethods.gsGetDBValue(oClientInfo, "ProjectNumber", "tdProjects", "ProjectID=" + oSalesOrder.oMember.get_lProp("ProjectID", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase) : string.Empty, true);
+					sText1 = StringFunctions.Replace(sText1, "$10", oSalesOrder.oMember.get_lProp("ProjectID", 0) > 0 ? DataMethods.gsGetDBValue(oClientInfo, "ProjectNumber", "tdProjects", "ProjectID=" + oSalesOrder.oMember.get_lProp("ProjectID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData) : string.Empty, true);
 				}
 				if (sText1.Contains("$11"))
 				{
@@ -439,11 +439,11 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					riCount = oSalesOrder.oMember.get_lProp("ReferenceOrderID", 0);
 					if (riCount > 0)
 					{
-						int lReferencedOrderType = DataMethods.glGetDBValue(oClientInfo, "OrderType", "tdSalesOrders", "OrderID=" + riCount, 0, PublicEnums.wfEnumDataSources.wfSqlDatabase);
-						int lOrderTypeUseOpenItems = DataMethods.glGetDBValue(oClientInfo, "Fincancials", "tdSalesOrderTypes", "OrderType=" + lReferencedOrderType, 0, PublicEnums.wfEnumDataSources.wfSqlDatabase);
+						int lReferencedOrderType = DataMethods.glGetDBValue(oClientInfo, "OrderType", "tdSalesOrders", "OrderID=" + riCount, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+						int lOrderTypeUseOpenItems = DataMethods.glGetDBValue(oClientInfo, "Fincancials", "tdSalesOrderTypes", "OrderType=" + lReferencedOrderType, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 						if (lOrderTypeUseOpenItems != 0)
 						{
-							string sOrderNumOfRefOrder = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + riCount, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+							string sOrderNumOfRefOrder = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + riCount, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 							if (sOrderNumOfRefOrder.bIsNotNullOrEmpty())
 								sOPNumber = sOrderNumOfRefOrder;
 						}
@@ -455,12 +455,12 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 				case -3:
 					sCustomerNumber = oSalesOrder.oMember.get_sProp("CustomerNumber", "");
 					if (oSalesOrder.oMember.get_lProp("InvoiceTo", 0) != 0)
-						sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + oSalesOrder.oMember.get_lProp("InvoiceTo", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+						sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + oSalesOrder.oMember.get_lProp("InvoiceTo", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					break;
 				default:
 					sCustomerNumber = oSalesOrder.oMember.get_sProp("CustomerNumber", "");
 					if (oSalesOrder.oMember.get_lProp("InvoiceTo", 0) != 0)
-						sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + oSalesOrder.oMember.get_lProp("InvoiceTo", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+						sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + oSalesOrder.oMember.get_lProp("InvoiceTo", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					break;
 			}
 			if (oTransfer.bUseForeignCurrency)
@@ -477,7 +477,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 				lTaxKeyTaxCode = Tax.glGetTaxKeyTaxCode(oClientInfo, oTransfer.lAppType, oSalesTax.lTaxKey, oSalesOrder.oMember.get_dtProp("BookingDate", new DateTime(0L)));
 				if (lTaxKeyTaxCode == -1)
 				{
-					oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Steuercodetransformation für Schlüssel '$1' ist nicht angelegt").Replace("$1", Convert.ToString(oSalesTax.lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+					oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Steuercodetransformation für Schlüssel '$1' ist nicht angelegt").Replace("$1", Convert.ToString(oSalesTax.lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 					return null;
 				}
 				foreach (GroupedPos oGroupedPos in colGroup)
@@ -530,7 +530,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 						{
 							BusinessTasks.Sales.Orders.SalesOrderPayment oPayment = oSalesOrder.Payments.get_oItem(0);
 							string PaymentConditionCode = oPayment.oMember.get_sProp("PaymentCondition", "");
-							PaymentConditionCode = DataMethods.gsGetDBValue(oClientInfo, "ISNULL(ConditionShortDesc,ConditionDesc)", "tdPaymentConditions", "ConditionID=" + DataTypeFunctions.glCInt(PaymentConditionCode), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+							PaymentConditionCode = DataMethods.gsGetDBValue(oClientInfo, "ISNULL(ConditionShortDesc,ConditionDesc)", "tdPaymentConditions", "ConditionID=" + DataTypeFunctions.glCInt(PaymentConditionCode), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 							oPos.sPaymentCondition = PaymentConditionCode;
 							oPos.sCashDiscountDuration1 = oPayment.oMember.get_sProp("CashDiscountDuration1", "");
 							oPos.sCashDiscountDuration2 = oPayment.oMember.get_sProp("CashDiscountDuration2", "");
@@ -561,13 +561,13 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					lCounterAccountID = TaxKeysTaxCodes.glGetTaxAccount(oClientInfo, true, oSalesTax.lTaxKey, oSalesOrder.oMember.get_lProp("DivisionNr", 0));
 					if (lCounterAccountID == 0)
 					{
-						oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Steuerkonto für Steuerschlüssel $1 fehlt").Replace("$1", Convert.ToString(oSalesTax.lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+						oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Steuerkonto für Steuerschlüssel $1 fehlt").Replace("$1", Convert.ToString(oSalesTax.lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 						return null;
 					}
-					sCounterAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lCounterAccountID, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+					sCounterAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lCounterAccountID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (sCounterAccount.bIsNullOrEmpty())
 					{
-						oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Steuerkonto für Steuerschlüssel $1 fehlerhaft").Replace("$1", Convert.ToString(oSalesTax.lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+						oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Steuerkonto für Steuerschlüssel $1 fehlerhaft").Replace("$1", Convert.ToString(oSalesTax.lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 						return null;
 					}
 					oPos.sAccount2 = sCounterAccount;
@@ -597,7 +597,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 						{
 							BusinessTasks.Sales.Orders.SalesOrderPayment oPayment = oSalesOrder.Payments.get_oItem(0);
 							string PaymentConditionCode = oPayment.oMember.get_sProp("PaymentCondition", "");
-							PaymentConditionCode = DataMethods.gsGetDBValue(oClientInfo, "ISNULL(ConditionShortDesc,ConditionDesc)", "tdPaymentConditions", "ConditionID=" + DataTypeFunctions.glCInt(PaymentConditionCode), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+							PaymentConditionCode = DataMethods.gsGetDBValue(oClientInfo, "ISNULL(ConditionShortDesc,ConditionDesc)", "tdPaymentConditions", "ConditionID=" + DataTypeFunctions.glCInt(PaymentConditionCode), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 							oPos.sPaymentCondition = PaymentConditionCode;
 							oPos.sCashDiscountDuration1 = oPayment.oMember.get_sProp("CashDiscountDuration1", "");
 							oPos.sCashDiscountDuration2 = oPayment.oMember.get_sProp("CashDiscountDuration2", "");
@@ -630,10 +630,10 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			oPurchaseOrder = new PurchaseOrder();
 			if (oPurchaseOrder.gbLoad(oClientInfo, lOrderID, false) == false)
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Lesen des Belegs $1").Replace("$1", Convert.ToString(lOrderID)), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Lesen des Belegs $1").Replace("$1", Convert.ToString(lOrderID)), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return null;
 			}
-			int lOrderType = DataMethods.glGetDBValue(oClientInfo, "Fincancials", "tdPurchaseOrderTypes", "OrderType=" + oPurchaseOrder.oMember.get_lProp("OrderType", 0), 0, PublicEnums.wfEnumDataSources.wfSqlDatabase);
+			int lOrderType = DataMethods.glGetDBValue(oClientInfo, "Fincancials", "tdPurchaseOrderTypes", "OrderType=" + oPurchaseOrder.oMember.get_lProp("OrderType", 0), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 			string sText1;
 			switch (lOrderType)
 			{
@@ -655,7 +655,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 				sText1 = oTransfer.sBookingTextPurchase;
 				if (sText1.Contains("$10"))
 				{
-					sText1 = StringFunctions.Replace(sText1, "$10", oPurchaseOrder.oMember.get_lProp("ProjectID", 0) > 0 ? DataMethods.gsGetDBValue(oClientInfo, "ProjectNumber", "tdProjects", "ProjectID=" + oPurchaseOrder.oMember.get_lProp("ProjectID", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase) : string.Empty, true);
+					sText1 = StringFunctions.Replace(sText1, "$10", oPurchaseOrder.oMember.get_lProp("ProjectID", 0) > 0 ? DataMethods.gsGetDBValue(oClientInfo, "ProjectNumber", "tdProjects", "ProjectID=" + oPurchaseOrder.oMember.get_lProp("ProjectID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData) : string.Empty, true);
 				}
 				sText1 = StringFunctions.Replace(sText1, "$1", sText1Copy, true);
 				sText1 = StringFunctions.Replace(sText1, "$2", oPurchaseOrder.oMember.get_sProp("OrderNumber", ""), true);
@@ -701,7 +701,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					{
 						// For credit notes and cancellations the referenced order's number is
 						// used. If it is empty, the own order number is used again.
-						sOPNumber = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdPurchaseOrders", "OrderID=" + riCount, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+						sOPNumber = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdPurchaseOrders", "OrderID=" + riCount, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 						if (sOPNumber.bIsNullOrEmpty())
 						{
 							sOPNumber = oPurchaseOrder.oMember.get_sProp("OrderNumber", "");
@@ -713,7 +713,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 
 			sSupplierNumber = oPurchaseOrder.oMember.get_sProp("SupplierNumber", "");
 			if (oPurchaseOrder.oMember.get_lProp("InvoiceFrom", 0) != 0)
-				sSupplierNumber = DataMethods.gsGetDBValue(oClientInfo, "SupplierNumber", "tdSuppliers", "SupplierID=" + oPurchaseOrder.oMember.get_lProp("InvoiceFrom", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+				sSupplierNumber = DataMethods.gsGetDBValue(oClientInfo, "SupplierNumber", "tdSuppliers", "SupplierID=" + oPurchaseOrder.oMember.get_lProp("InvoiceFrom", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (oTransfer.bUseForeignCurrency)
 				sCurrUnit = oPurchaseOrder.oMember.get_sProp("CurrUnit", "");
 			else
@@ -727,7 +727,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 				lTaxKeyTaxCode = Tax.glGetTaxKeyTaxCode2(oClientInfo, oTransfer.lAppType, oPurchaseTax.lTaxKey, oPurchaseOrder.oMember.get_dtProp("BookingDate", new DateTime(0L)));
 				if (lTaxKeyTaxCode == -1)
 				{
-					oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Steuercodetransformation für Schlüssel '$1' ist nicht angelegt").Replace("$1", Convert.ToString(oPurchaseTax.lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+					oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Steuercodetransformation für Schlüssel '$1' ist nicht angelegt").Replace("$1", Convert.ToString(oPurchaseTax.lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 					return null;
 				}
 				foreach (GroupedPos oGroupedPos in colGroup)
@@ -782,13 +782,13 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					lCounterAccountID = TaxKeysTaxCodes.glGetTaxAccount(oClientInfo, false, oPurchaseTax.lTaxKey, oPurchaseOrder.oMember.get_lProp("DivisionNr", 0));
 					if (lCounterAccountID == 0)
 					{
-						oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Steuerkonto für Steuerschlüssel $1 fehlt").Replace("$1", Convert.ToString(oPurchaseTax.lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+						oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Steuerkonto für Steuerschlüssel $1 fehlt").Replace("$1", Convert.ToString(oPurchaseTax.lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 						return null;
 					}
-					sCounterAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lCounterAccountID, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+					sCounterAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lCounterAccountID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (sCounterAccount.bIsNullOrEmpty())
 					{
-						oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Steuerkonto für Steuerschlüssel $1 fehlerhaft").Replace("$1", Convert.ToString(oPurchaseTax.lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+						oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Steuerkonto für Steuerschlüssel $1 fehlerhaft").Replace("$1", Convert.ToString(oPurchaseTax.lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 						return null;
 					}
 					oPos.sAccount = sCounterAccount;
@@ -873,7 +873,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 				}
 				if (oFolder is null)
 				{
-					oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Erstellen des Ausgabe-Pfads."), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+					oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Erstellen des Ausgabe-Pfads."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 					return "";
 				}
 			}
@@ -887,7 +887,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			}
 			if (oFolder is null)
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Erstellen des Ausgabe-Pfads."), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Erstellen des Ausgabe-Pfads."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return "";
 			}
 			// The trailing backslash is required because callers append the file name directly.
@@ -933,7 +933,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 				sDesc = Dictionary.gsTranslate(oClientInfo, "Bewegungsdatenübergabe ASCII");
 			}
 
-			sTemp = DataMethods.gsGetDBValue(oClientInfo, "MAX(FileGroupShortDesc)", "tdTransferAccountingFileGroups", "FileGroupShortDesc Like " + (sShortDesc + "%").gs2Sql(), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+			sTemp = DataMethods.gsGetDBValue(oClientInfo, "MAX(FileGroupShortDesc)", "tdTransferAccountingFileGroups", "FileGroupShortDesc Like " + (sShortDesc + "%").gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// Short descriptions are a letter plus six date digits. If a group exists with 7
 			// characters, the next one gets suffix "A"; if the highest existing one has 8
 			// characters, the next one gets the following letter. Example: "B010124B" leads to
@@ -994,16 +994,16 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			decimal cTotalPosTaxValue = default;
 			bool bSearchRevenueCode;
 			lTaxKey = oSalesTax.lTaxKey;
-			sCostCenter = DataMethods.gsGetDBValue(oClientInfo, "CostCenterNumber", "tdCostCenter", "CostCenterID=" + oSalesOrder.oMember.get_lProp("CostCenter", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
-			sCostObject = DataMethods.gsGetDBValue(oClientInfo, "CostObjectiveNumber", "tdCostObjectives", "CostObjectiveID=" + oSalesOrder.oMember.get_lProp("CostObjective", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+			sCostCenter = DataMethods.gsGetDBValue(oClientInfo, "CostCenterNumber", "tdCostCenter", "CostCenterID=" + oSalesOrder.oMember.get_lProp("CostCenter", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+			sCostObject = DataMethods.gsGetDBValue(oClientInfo, "CostObjectiveNumber", "tdCostObjectives", "CostObjectiveID=" + oSalesOrder.oMember.get_lProp("CostObjective", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			sCounterAccountTemplate = TaxKeysTaxCodes.gsGetAccountTemplate(oClientInfo, true, lTaxKey, oSalesOrder.oMember.get_lProp("DivisionNr", 0));
 			lCounterAccountID = TaxKeysTaxCodes.glGetDefaultAccount(oClientInfo, true, lTaxKey, oSalesOrder.oMember.get_lProp("DivisionNr", 0));
 			if (lCounterAccountID == 0)
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kontenzuordnung für Steuerschlüssel $1 fehlt").Replace("$1", Convert.ToString(lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kontenzuordnung für Steuerschlüssel $1 fehlt").Replace("$1", Convert.ToString(lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return null;
 			}
-			sCounterAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lCounterAccountID, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+			sCounterAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lCounterAccountID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			colGroup = new Collection();
 			foreach (SalesOrderPos oPos in oSalesOrder.Positions)
 			{
@@ -1013,16 +1013,16 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					if (oPos.oMember.get_lProp("CostCenter", 0) == 0)
 						sSingleCostCenter = sCostCenter;
 					else
-						sSingleCostCenter = DataMethods.gsGetDBValue(oClientInfo, "CostCenterNumber", "tdCostCenter", "CostCenterID=" + oPos.oMember.get_lProp("CostCenter", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+						sSingleCostCenter = DataMethods.gsGetDBValue(oClientInfo, "CostCenterNumber", "tdCostCenter", "CostCenterID=" + oPos.oMember.get_lProp("CostCenter", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (oPos.oMember.get_lProp("CostObjective", 0) == 0)
 						sSingleCostObject = sCostObject;
 					else
-						sSingleCostObject = DataMethods.gsGetDBValue(oClientInfo, "CostObjectiveNumber", "tdCostObjectives", "CostObjectiveID=" + oPos.oMember.get_lProp("CostObjective", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+						sSingleCostObject = DataMethods.gsGetDBValue(oClientInfo, "CostObjectiveNumber", "tdCostObjectives", "CostObjectiveID=" + oPos.oMember.get_lProp("CostObjective", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					bSearchRevenueCode = oSalesOrder.oMember.get_sProp("RevenueCode", "").bIsNotNullOrEmpty() || oPos.oMember.get_sProp("RevenueCode", "").bIsNotNullOrEmpty();
 					// Account priority: the position's own sales account first, then the revenue
 					// code template, then the default account of the tax key.
 					if (oPos.oMember.get_lProp("SalesAccountID", 0) != 0)
-						sSingleAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + oPos.oMember.get_lProp("SalesAccountID", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+						sSingleAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + oPos.oMember.get_lProp("SalesAccountID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					else if (sCounterAccountTemplate.bIsNotNullOrEmpty() && ((bSearchRevenueCode || !oTransfer.bUseDefaultAccountOnEmptyRevenueCodes)))
 					{
 						sSingleAccount = msFillRevenueTemplate(oClientInfo, sCounterAccountTemplate, oSalesOrder.oMember.get_sProp("RevenueCode", ""), oPos.oMember.get_sProp("RevenueCode", ""));
@@ -1150,16 +1150,16 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			decimal cTotalPosTaxValue = default;
 			bool bSearchRevenueCode;
 			lTaxKey = oPurchaseTax.lTaxKey;
-			sCostCenter = DataMethods.gsGetDBValue(oClientInfo, "CostCenterNumber", "tdCostCenter", "CostCenterID=" + oPurchaseOrder.oMember.get_lProp("CostCenter", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
-			sCostObject = DataMethods.gsGetDBValue(oClientInfo, "CostObjectiveNumber", "tdCostObjectives", "CostObjectiveID=" + oPurchaseOrder.oMember.get_lProp("CostObjective", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+			sCostCenter = DataMethods.gsGetDBValue(oClientInfo, "CostCenterNumber", "tdCostCenter", "CostCenterID=" + oPurchaseOrder.oMember.get_lProp("CostCenter", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+			sCostObject = DataMethods.gsGetDBValue(oClientInfo, "CostObjectiveNumber", "tdCostObjectives", "CostObjectiveID=" + oPurchaseOrder.oMember.get_lProp("CostObjective", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			sCounterAccountTemplate = TaxKeysTaxCodes.gsGetAccountTemplate(oClientInfo, false, lTaxKey, oPurchaseOrder.oMember.get_lProp("DivisionNr", 0));
 			lCounterAccountID = TaxKeysTaxCodes.glGetDefaultAccount(oClientInfo, false, lTaxKey, oPurchaseOrder.oMember.get_lProp("DivisionNr", 0));
 			if (lCounterAccountID == 0)
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kontenzuordnung für Steuerschlüssel $1 fehlt").Replace("$1", Convert.ToString(lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kontenzuordnung für Steuerschlüssel $1 fehlt").Replace("$1", Convert.ToString(lTaxKey)), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return null;
 			}
-			sCounterAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lCounterAccountID, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+			sCounterAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lCounterAccountID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			colGroup = new Collection();
 			foreach (PurchaseOrderPos oPos in oPurchaseOrder.Positions)
 			{
@@ -1169,14 +1169,14 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					if (oPos.oMember.get_lProp("CostCenter", 0) == 0)
 						sSingleCostCenter = sCostCenter;
 					else
-						sSingleCostCenter = DataMethods.gsGetDBValue(oClientInfo, "CostCenterNumber", "tdCostCenter", "CostCenterID=" + oPos.oMember.get_lProp("CostCenter", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+						sSingleCostCenter = DataMethods.gsGetDBValue(oClientInfo, "CostCenterNumber", "tdCostCenter", "CostCenterID=" + oPos.oMember.get_lProp("CostCenter", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (oPos.oMember.get_lProp("CostObjective", 0) == 0)
 						sSingleCostObject = sCostObject;
 					else
-						sSingleCostObject = DataMethods.gsGetDBValue(oClientInfo, "CostObjectiveNumber", "tdCostObjectives", "CostObjectiveID=" + oPos.oMember.get_lProp("CostObjective", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+						sSingleCostObject = DataMethods.gsGetDBValue(oClientInfo, "CostObjectiveNumber", "tdCostObjectives", "CostObjectiveID=" + oPos.oMember.get_lProp("CostObjective", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					bSearchRevenueCode = oPurchaseOrder.oMember.get_sProp("ExpenseCode", "").bIsNotNullOrEmpty() || oPos.oMember.get_sProp("ExpenseCode", "").bIsNotNullOrEmpty();
 					if (oPos.oMember.get_lProp("PurchaseAccountID", 0) != 0)
-						sSingleAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + oPos.oMember.get_lProp("PurchaseAccountID", 0), "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+						sSingleAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + oPos.oMember.get_lProp("PurchaseAccountID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					else if (sCounterAccountTemplate.bIsNotNullOrEmpty() && ((bSearchRevenueCode || !oTransfer.bUseDefaultAccountOnEmptyRevenueCodes)))
 					{
 						sSingleAccount = msFillRevenueTemplate(oClientInfo, sCounterAccountTemplate, oPurchaseOrder.oMember.get_sProp("ExpenseCode", ""), oPos.oMember.get_sProp("ExpenseCode", ""));
@@ -1324,7 +1324,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					// An over-long code is reported but still substituted. Right() then keeps only
 					// the last lCount characters, so the account is built from a truncated code.
 					if (StringFunctions.Len(sRevenueCode) > lCount)
-						oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler bei Konten-Erlöscode-Ermittlung") + " " + sRevenueTemplate + " " + sRevenueCode, "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+						oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler bei Konten-Erlöscode-Ermittlung") + " " + sRevenueTemplate + " " + sRevenueCode, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 					// Left-pads with zeros to the placeholder width. Example: template "84xx",
 					// code "5" gives "8405".
 					sTemplate = StringFunctions.Replace(sTemplate, new string(Convert.ToChar(sReplaceChar), lCount), StringFunctions.Right("00000" + sRevenueCode, lCount), true);
@@ -1379,7 +1379,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 				sTables = "tdOpenItemsDebtSub s INNER JOIN tdOpenItemsDebtMain m ON s.OpenItemID=m.OpenItemID";
 			else
 				sTables = "tdOpenItemsCredSub s INNER JOIN tdOpenItemsCredMain m ON s.OpenItemID=m.OpenItemID";
-			oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTables, "OpenItemSubID=" + lPaymentID, "", "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+			oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTables, "OpenItemSubID=" + lPaymentID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (oRS.EOF)
 				return null;
 			int lPeriod = Period.glDate2Period(oClientInfo, oRS.get_Fields("BookingDate").dtValue);
@@ -1398,16 +1398,16 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			dtDate = oRS.get_Fields("DocumentDate").dtValue;
 			sDueDate = msFormatDate(dtDate, oTransfer.sAsciiDateFormat);
 			if (bReceived)
-				sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + oRS.get_Fields("CustomerID").lValue, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+				sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + oRS.get_Fields("CustomerID").lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			else
-				sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "SupplierNumber", "tdSuppliers", "SupplierID=" + oRS.get_Fields("SupplierID").lValue, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+				sCustomerNumber = DataMethods.gsGetDBValue(oClientInfo, "SupplierNumber", "tdSuppliers", "SupplierID=" + oRS.get_Fields("SupplierID").lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (bReceived)
 				lTaxKeyTaxCode = Tax.glGetTaxKeyTaxCode(oClientInfo, oTransfer.lAppType, oRS.get_Fields("TaxKey").lValue, oRS.get_Fields("BookingDate").dtValue);
 			else
 				lTaxKeyTaxCode = Tax.glGetTaxKeyTaxCode2(oClientInfo, oTransfer.lAppType, oRS.get_Fields("TaxKey").lValue, oRS.get_Fields("BookingDate").dtValue);
 			if (lTaxKeyTaxCode == -1)
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Steuercodetransformation für Schlüssel '$1' ist nicht angelegt").Replace("$1", oRS.get_Fields("TaxKey").sValue), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Die Steuercodetransformation für Schlüssel '$1' ist nicht angelegt").Replace("$1", oRS.get_Fields("TaxKey").sValue), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return null;
 			}
 			if (oTransfer.bUseForeignCurrency)
@@ -1418,11 +1418,11 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			// Without an account on the payment, the division default setting is used; received
 			// and outgoing payments have separate settings.
 			if (lAccount == 0)
-				lAccount = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting=" + BasicFunctions.IIf(bReceived, "AccountReceivedPayments", "AccountPayments").gs2Sql() + " AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfSqlDatabase);
-			sCounterAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lAccount, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+				lAccount = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting=" + BasicFunctions.IIf(bReceived, "AccountReceivedPayments", "AccountPayments").gs2Sql() + " AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+			sCounterAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lAccount, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (sCounterAccount.bIsNullOrEmpty())
 			{
-				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kein Standardkonto für die Verbuchung der Zahlung angegeben."), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+				oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kein Standardkonto für die Verbuchung der Zahlung angegeben."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 				return null;
 			}
 			cAmount = oRS.get_Fields("Payed").cValue;
@@ -1463,10 +1463,10 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					lAccount = TaxKeysTaxCodes.glGetCashDiscountAccount(oClientInfo, true, oRS.get_Fields("TaxKey").lValue, oClientInfo.oClientProperties.lDivisionNr);
 				else
 					lAccount = TaxKeysTaxCodes.glGetCashDiscountAccount(oClientInfo, false, oRS.get_Fields("TaxKey").lValue, oClientInfo.oClientProperties.lDivisionNr);
-				sAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lAccount, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+				sAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lAccount, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (sAccount.bIsNullOrEmpty())
 				{
-					oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kein Skonto-Konto für die Verbuchung der Zahlung angegeben."), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+					oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kein Skonto-Konto für die Verbuchung der Zahlung angegeben."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 					return null;
 				}
 				oPos = new BookingPos();
@@ -1493,10 +1493,10 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					lAccount = TaxKeysTaxCodes.glGetTaxAccount(oClientInfo, true, oRS.get_Fields("TaxKey").lValue, oClientInfo.oClientProperties.lDivisionNr);
 				else
 					lAccount = TaxKeysTaxCodes.glGetTaxAccount(oClientInfo, false, oRS.get_Fields("TaxKey").lValue, oClientInfo.oClientProperties.lDivisionNr);
-				sAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lAccount, "", PublicEnums.wfEnumDataSources.wfSqlDatabase);
+				sAccount = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdImpersonalAccounts", "AccountID=" + lAccount, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (sAccount.bIsNullOrEmpty())
 				{
-					oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kein Steuer-Konto für die Verbuchung der Zahlung angegeben."), "", PublicEnums.wfEnumErrorTypes.wfErrOnlyMsg);
+					oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Kein Steuer-Konto für die Verbuchung der Zahlung angegeben."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
 					return null;
 				}
 				oPos = new BookingPos();

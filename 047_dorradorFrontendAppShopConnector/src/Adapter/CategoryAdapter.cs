@@ -42,14 +42,14 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                 {
                     if (string.IsNullOrEmpty(sAttribute))
                     {
-                        ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler beim der Katalogübertragung. Kennzeichen für das Matching nicht gefüllt.", null, lShopID, wfEnumEventLogEntryTypes.elError);
+                        ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler beim der Katalogübertragung. Kennzeichen für das Matching nicht gefüllt.", null, lShopID, wfEnumEventLogEntryTypes.Error);
                     }
                     else
                     {
                         // The attribute column holds an existing shop category ID for this catalog
                         // record. A result of 0 means there is no match, and a new category is
                         // created.
-                        lShopCatalogID = DataMethods.glGetDBValue(oClientInfo, "ATTR_" + sAttribute, "tdAttributeValues", "RecordID=" + lCatalogID + " AND EntityID=2100", 0, PublicEnums.wfEnumDataSources.Portal);
+                        lShopCatalogID = DataMethods.glGetDBValue(oClientInfo, "ATTR_" + sAttribute, "tdAttributeValues", "RecordID=" + lCatalogID + " AND EntityID=2100", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (lShopCatalogID != 0)
                         {
                             try
@@ -67,7 +67,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                                 // A failed lookup is only logged. The ID read from the attribute
                                 // stays set, so the category is not created again but is mapped to
                                 // that ID unchecked.
-                                ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Katalog konnte nicht exportiert werden", e, lShopID, wfEnumEventLogEntryTypes.elError);
+                                ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Katalog konnte nicht exportiert werden", e, lShopID, wfEnumEventLogEntryTypes.Error);
                             }
 
                         }
@@ -116,7 +116,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
 
                 if (lShopCatalogID == 0)
                 {
-                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Kategorie (" + sCatalogName + ") konnte nicht erstellt werden.", null, lShopID, wfEnumEventLogEntryTypes.elError);
+                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Kategorie (" + sCatalogName + ") konnte nicht erstellt werden.", null, lShopID, wfEnumEventLogEntryTypes.Error);
                     throw new Exception("Fehler beim Anlegen des Katalogs im Shop.");
                 }
 
@@ -157,12 +157,12 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                     // redirect it. A move failure is only logged and the update still runs.
                     if(!categoryResource.Move(lShopCatalogID, oCategory.ParentId))
                     {
-                        ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Kategorie ("+ sCatalogName + ") wurde nicht verschoben.", null, lShopID, wfEnumEventLogEntryTypes.elInformation);
+                        ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Kategorie ("+ sCatalogName + ") wurde nicht verschoben.", null, lShopID, wfEnumEventLogEntryTypes.Information);
                     }
                 }
                 catch (Exception e)
                 {
-                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler beim Verschieben der Kategorie (" + sCatalogName + ")", e, lShopID, wfEnumEventLogEntryTypes.elError);
+                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler beim Verschieben der Kategorie (" + sCatalogName + ")", e, lShopID, wfEnumEventLogEntryTypes.Error);
                 }
            
 
@@ -205,7 +205,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             {
                 // This picks the language flagged ShopDefaultLanguage = -1. Its text is already
                 // sent as the plain name, so it is left out of the store view loop.
-                string sDefaultLanguage = DataMethods.gsGetDBValue(oClientInfo, "LanguageID", "tdSCShopLanguages", "ShopID=" + lShopID.ToString() + " AND ShopDefaultLanguage = -1", "", PublicEnums.wfEnumDataSources.Portal);
+                string sDefaultLanguage = DataMethods.gsGetDBValue(oClientInfo, "LanguageID", "tdSCShopLanguages", "ShopID=" + lShopID.ToString() + " AND ShopDefaultLanguage = -1", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 Dictionary<string, string> dictionary = moGetLanguageShops(oClientInfo, lShopID, lShopCatalogID, sDefaultLanguage);
                 // Each entry pairs a store view code (key) with a language (value). A language
                 // with no translation row returns null and is skipped.
@@ -250,7 +250,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             string sFrom = " CatalogDesc, DescriptionText, DescriptionTextLong, MetaDescription, MetaKeywords, CatalogTitle ";
             string sWhere = DataTools.gsClauseAnd(string.Empty, "tdProductCatalogDesc.CatalogID=" + lProductID.ToString());
             sWhere = DataTools.gsClauseAnd(sWhere, "tdProductCatalogDesc.[Language] = " + DataTools.gsStr2Sql(sLanguage));
-            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFrom, sFields, sWhere, "", "", PublicEnums.wfEnumDataSources.Portal);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFrom, sFields, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             return rs;
         }
         protected Category moGetCatalogTranslation(ClientInfo oClientInfo, int lCatalogID, int lShopID, string sLanguage, string sStoreViewCode, int lShopCatalogID)
@@ -306,7 +306,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             sWhere = DataTools.gsClauseAnd(string.Empty, sWhere);
             sWhere = DataTools.gsClauseAnd(sWhere, " pp.ShopID = " + lShopID.ToString());
             sWhere = DataTools.gsClauseAnd(sWhere, " ppp.PropertyName= " + "StoreView".gs2Sql());
-            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere, "", "", PublicEnums.wfEnumDataSources.Portal);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             Dictionary<string, string> dictionary = new Dictionary<string, string>();
             while (!rs.EOF)
             {

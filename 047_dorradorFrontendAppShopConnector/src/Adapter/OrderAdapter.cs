@@ -136,7 +136,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             string sWhere;
             sWhere = "ShopID=" + lShopID.ToString() + " and ShopOrderID=" + oMagentoOrder.EntityId.ToString();
 
-            lShopConnectorOrderID = DataMethods.glGetDBValue(oClientInfo, "ConnectorOrderID", "tdSCOrders", sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceLocalCache);
+            lShopConnectorOrderID = DataMethods.glGetDBValue(oClientInfo, "ConnectorOrderID", "tdSCOrders", sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             ShopConnectorOrder oShopConnectorOrder = new ShopConnectorOrder();
 
@@ -244,19 +244,19 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
 
                 if (customerAddressID == 0)
                 {
-                    customerAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + customerID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceLocalCache);
+                    customerAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + customerID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
 
                 if (updateAdresses && customerAddressID > 0)
                 {
-                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Auftragsimport - Kundenadresse in Stammdaten aktualisiert. (Auftrag" + oMagentoOrder.IncrementId.ToString() + ")", null, lShopID, wfEnumEventLogEntryTypes.wfEventLogEntryTypeInformation);
+                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Auftragsimport - Kundenadresse in Stammdaten aktualisiert. (Auftrag" + oMagentoOrder.IncrementId.ToString() + ")", null, lShopID, wfEnumEventLogEntryTypes.Information);
 
                     mbUpdateAddress(oClientInfo, lShopID, customerAddressID, oMagentoOrder, isB2B, Magento.AddressType.billing);
                 }
 
                 if (updateAdresses && deliveryAddressID > 0)
                 {
-                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Auftragsimport - Lieferadresse in Stammdaten aktualisiert. (Auftrag" + oMagentoOrder.IncrementId.ToString() + ")", null, lShopID, wfEnumEventLogEntryTypes.wfEventLogEntryTypeInformation);
+                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Auftragsimport - Lieferadresse in Stammdaten aktualisiert. (Auftrag" + oMagentoOrder.IncrementId.ToString() + ")", null, lShopID, wfEnumEventLogEntryTypes.Information);
 
                     mbUpdateAddress(oClientInfo, lShopID, deliveryAddressID, oMagentoOrder, isB2B, Magento.AddressType.delivery);
                 }
@@ -276,7 +276,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             // The import goes on without a customer and stores CustomerID 0 on the order.
             if (customerID == 0)
             {
-                ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Auftragsimport - Es konnte kein Kunde angelegt oder zugeordnet werden.", null, lShopID, wfEnumEventLogEntryTypes.wfEventLogEntryTypeError);
+                ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Auftragsimport - Es konnte kein Kunde angelegt oder zugeordnet werden.", null, lShopID, wfEnumEventLogEntryTypes.Error);
             }
 
             // A new delivery address is created only when it differs from billing, is not yet
@@ -300,7 +300,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             // import the order once the mapping exists.
             if (sCurrency.bIsNullOrEmpty())
             {
-                ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Auftragsimport - Währung nicht gemappt. (" + orderCurrency + ")", null, lShopID, wfEnumEventLogEntryTypes.wfEventLogEntryTypeError);
+                ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Auftragsimport - Währung nicht gemappt. (" + orderCurrency + ")", null, lShopID, wfEnumEventLogEntryTypes.Error);
 
                 return 0;
             }
@@ -358,7 +358,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             }
             catch (Exception e)
             {
-                ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Auftragsimport Zusatzdaten (OrderID: " + oMagentoOrder.EntityId.ToString() + ") - ", e, lShopID, wfEnumEventLogEntryTypes.wfEventLogEntryTypeError);
+                ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Auftragsimport Zusatzdaten (OrderID: " + oMagentoOrder.EntityId.ToString() + ") - ", e, lShopID, wfEnumEventLogEntryTypes.Error);
             }
 
             if (newCustomerCreated)
@@ -434,7 +434,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                         // this.
                         if (sAssignmentField.Equals("ProductNumber"))
                         {
-                            productID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProducts", "ProductNumber = " + orderItem.Sku.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceLocalCache);
+                            productID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProducts", "ProductNumber = " + orderItem.Sku.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                             if (productID != 0)
                             {
                                 oProduct.oMember.set_Prop("ProductID", productID);
@@ -448,20 +448,20 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                             }
                             else
                             {
-                                ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Bestellimport (" + orderItem.Sku + ") - Matching über ProductNumber nicht möglich.", null, lShopID, wfEnumEventLogEntryTypes.wfEventLogEntryTypeInformation);
+                                ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Bestellimport (" + orderItem.Sku + ") - Matching über ProductNumber nicht möglich.", null, lShopID, wfEnumEventLogEntryTypes.Information);
                             }
                         }
                         else if (sAssignmentField.Equals("Attribute"))
                         {
                             if (string.IsNullOrEmpty(sAttribute))
                             {
-                                ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Bestellimport (" + orderItem.Sku + ") - Matching über Attribut nicht möglich, da kein Attribut anegegben ist.", null, lShopID, wfEnumEventLogEntryTypes.wfEventLogEntryTypeError);
+                                ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Bestellimport (" + orderItem.Sku + ") - Matching über Attribut nicht möglich, da kein Attribut anegegben ist.", null, lShopID, wfEnumEventLogEntryTypes.Error);
                             }
                             else
                             {
                                 // Matches the shop product ID against the configured attribute
                                 // column; posMatchType 2 records this.
-                                productID = DataMethods.glGetDBValue(oClientInfo, "RecordID", "tdAttributeValues", "ATTR_" + sAttribute + " = " + orderItem.ProductId.ToString() + " AND EntityID=2000", 0, PublicEnums.wfEnumDataSources.wfDataSourceLocalCache);
+                                productID = DataMethods.glGetDBValue(oClientInfo, "RecordID", "tdAttributeValues", "ATTR_" + sAttribute + " = " + orderItem.ProductId.ToString() + " AND EntityID=2000", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                                 if (productID != 0)
                                 {
                                     oProduct.oMember.set_Prop("ProductID", productID);
@@ -547,14 +547,14 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                     }
                     catch (Exception e)
                     {
-                        ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler beim Ausführung des Sysevent Magento_OrderLineItemSave" + e.Message, e, lShopID, wfEnumEventLogEntryTypes.wfEventLogEntryTypeError);
+                        ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler beim Ausführung des Sysevent Magento_OrderLineItemSave" + e.Message, e, lShopID, wfEnumEventLogEntryTypes.Error);
                     }
 
                     // A failed position insert is logged and the remaining items are still
                     // processed.
                     if (!oShopConnectorOrderPosition.bInsert(oClientInfo))
                     {
-                        ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Auftragsimport - Position konnte nicht eingefügt werden. (" + orderItem.ProductId + ")", null, lShopID, wfEnumEventLogEntryTypes.wfEventLogEntryTypeError);
+                        ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Auftragsimport - Position konnte nicht eingefügt werden. (" + orderItem.ProductId + ")", null, lShopID, wfEnumEventLogEntryTypes.Error);
                     }
 
                     // The parent's values apply only to the one item that directly follows the
@@ -566,7 +566,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             // The link needs the customer's main address, read again from the customer record.
             if (deliveryAddressExists && deliveryAddressID != 0)
             {
-                customerAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + oShopConnectorOrder.oMember.get_lProp("CustomerID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceLocalCache);
+                customerAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + oShopConnectorOrder.oMember.get_lProp("CustomerID", 0).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (customerAddressID > 0)
                 {
@@ -578,7 +578,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                 }
                 else
                 {
-                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Auftragsimport - Verknüpfung Lieferadresse. Keine Stammadresse für Kunde gefunden (" + oShopConnectorOrder.oMember.get_lProp("CustomerID", 0).ToString() + ")", null, lShopID, wfEnumEventLogEntryTypes.wfEventLogEntryTypeError);
+                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler Auftragsimport - Verknüpfung Lieferadresse. Keine Stammadresse für Kunde gefunden (" + oShopConnectorOrder.oMember.get_lProp("CustomerID", 0).ToString() + ")", null, lShopID, wfEnumEventLogEntryTypes.Error);
                 }
             }
 
@@ -793,7 +793,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
 
                 // The shop country code is mapped through the shop's country table; without a
                 // mapping the raw shop code is used.
-                string country = DataMethods.gsGetDBValue(oClientInfo, "CountryID", "tdSCShopCountries", "ShopID=" + lShopID.ToString() + " AND ShopValue=" + DataTools.gsStr2Sql(oOrder.BillingAddress.CountryId), "", PublicEnums.wfEnumDataSources.wfDataSourceLocalCache);
+                string country = DataMethods.gsGetDBValue(oClientInfo, "CountryID", "tdSCShopCountries", "ShopID=" + lShopID.ToString() + " AND ShopValue=" + DataTools.gsStr2Sql(oOrder.BillingAddress.CountryId), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (country.Length > 0)
                 {
                     Country = country;
@@ -822,7 +822,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                 PhoneNr = address.Telephone;
                 ShopAddressID = address.CustomerAddressId.ToString();
 
-                string country = DataMethods.gsGetDBValue(oClientInfo, "CountryID", "tdSCShopCountries", "ShopID=" + lShopID.ToString() + " AND ShopValue=" + DataTools.gsStr2Sql(address.CountryId), "", PublicEnums.wfEnumDataSources.wfDataSourceLocalCache);
+                string country = DataMethods.gsGetDBValue(oClientInfo, "CountryID", "tdSCShopCountries", "ShopID=" + lShopID.ToString() + " AND ShopValue=" + DataTools.gsStr2Sql(address.CountryId), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (country.Length > 0)
                 {
                     Country = country;

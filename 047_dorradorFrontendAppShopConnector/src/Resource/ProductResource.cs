@@ -701,7 +701,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
                 }
                 // Unlike the other calls, a failed child link is only logged as information and
                 // reported as false, so a batch of children can continue after one failure.
-                ShopConnectorGeneral.CreateLogEntry(oClientInfo, sResponseMessage, null, lShopID, wfEnumEventLogEntryTypes.PSEvent_Information);
+                ShopConnectorGeneral.CreateLogEntry(oClientInfo, sResponseMessage, null, lShopID, wfEnumEventLogEntryTypes.Information);
                 return false;
             }
 

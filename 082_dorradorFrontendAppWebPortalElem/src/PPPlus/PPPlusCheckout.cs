@@ -64,10 +64,10 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
             // The configured element IDs are resolved to element names, which are used as the DOM
             // ids of the checkboxes in the client script.
             if (lConfirmCheckbox1 > 0)
-                sSessionLookupItem = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "ElementName", "tdWPElements", "ElementID=" + lConfirmCheckbox1.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.enclntLocal);
+                sSessionLookupItem = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "ElementName", "tdWPElements", "ElementID=" + lConfirmCheckbox1.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lConfirmCheckbox2 > 0)
-                sSessionLookupPayment = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "ElementName", "tdWPElements", "ElementID=" + lConfirmCheckbox2.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.enclntLocal);
+                sSessionLookupPayment = DataMethods.gsGetDBValue(moPortalInfo.oClientInfo, "ElementName", "tdWPElements", "ElementID=" + lConfirmCheckbox2.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (string.IsNullOrEmpty(sLinkText))
                 sLinkText = Dictionary.gsTranslateUserLanguage(moPortalInfo.oClientInfo, "Zahlungsinformationen vervollständigen", moPortalInfo.sLanguage);

@@ -184,7 +184,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
                 sProductNumber = poSalesPos.oMember.get_sProp("ProductNumber","");
 
                 if (string.IsNullOrEmpty(sName))
-                    sName = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "Name1", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.enDataSourceFastest);
+                    sName = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "Name1", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (string.IsNullOrEmpty(sDesc))
                     sDesc = sName;

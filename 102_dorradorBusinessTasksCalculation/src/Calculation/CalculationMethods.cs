@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			{
 				// A variant is kept only when the product has VariantPrices set. Otherwise prices
 				// do not differ by variant, so the item falls back to variant 0.
-				bool bResult = DataMethods.gbGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID.ToString(), false, Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+				bool bResult = DataMethods.gbGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID.ToString(), false, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (!bResult) 
 					lVariantID = 0;
 			}
@@ -81,15 +81,15 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			bool? bVariantProductID = null;
 
 			//Pr체fung, ob es eine g체ltige Revision dieses Assemblies gibt
-			if (!DataMethods.gbDBExists(oClientInfo, "1", "tdComponents", "Status=1 AND ComponentID=" + lComponentID.ToString(), Sys.Data.PublicEnums.wfEnumDataSources.enDatabase))
+			if (!DataMethods.gbDBExists(oClientInfo, "1", "tdComponents", "Status=1 AND ComponentID=" + lComponentID.ToString(), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
 			{
 				//Prz체fung, ob Varianten beachtet werden sollen
-				bVariantProductID = (DataMethods.gbGetDBValue(oClientInfo, "PPSVariantMatching", "tdComponents c INNER JOIN tdProducts p ON p.ProductID=c.ProductID", "c.ComponentID=" + lComponentID.ToString(), false, Sys.Data.PublicEnums.wfEnumDataSources.enDatabase));
+				bVariantProductID = (DataMethods.gbGetDBValue(oClientInfo, "PPSVariantMatching", "tdComponents c INNER JOIN tdProducts p ON p.ProductID=c.ProductID", "c.ComponentID=" + lComponentID.ToString(), false, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 				// A missing active revision is replaced only for products with variant matching.
 				// Otherwise the inactive revision itself is loaded.
 				if (bVariantProductID.Value)
 				{
-					int lActComponentID = DataMethods.glGetDBValue(oClientInfo, "ComponentID", "tdComponents", "Status=1 AND ProductID IN (select ProductID from tdComponents where ComponentID=" + lComponentID.ToString() + ")", 0, Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+					int lActComponentID = DataMethods.glGetDBValue(oClientInfo, "ComponentID", "tdComponents", "Status=1 AND ProductID IN (select ProductID from tdComponents where ComponentID=" + lComponentID.ToString() + ")", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					// 0 means the product has no active revision, so the original ID is kept.
 					if (lActComponentID != 0)
 					{
@@ -105,7 +105,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			}
 			if (! bVariantProductID.HasValue)
 			{
-				bVariantProductID = DataMethods.gbGetDBValue(oClientInfo, "PPSVariantMatching", "tdProducts", "ProductID=" + oComponent.oMember.get_lProp("ProductID", 0).ToString(), false, Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+				bVariantProductID = DataMethods.gbGetDBValue(oClientInfo, "PPSVariantMatching", "tdProducts", "ProductID=" + oComponent.oMember.get_lProp("ProductID", 0).ToString(), false, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			}
 			// With variant matching, a variant stored in the session cache for this component
 			// overrides the component's own VariantID. That VariantID drives the position variant
@@ -142,7 +142,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 					QueryParams oParams = new QueryParams();
 					oParams.AddParamInt("ProductID", oSubComponent.oMember.get_lProp("ProductID", 0));
 					// The flag is read for every sub-assembly, whether or not bDissolve is set.
-					int lSubAssemblyKz = DataMethods.glGetDBValuePQ(oClientInfo, "NoPPSSubOrderCreating", "tdProducts", "ProductID=@ProductID", oParams, 0, Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+					int lSubAssemblyKz = DataMethods.glGetDBValuePQ(oClientInfo, "NoPPSSubOrderCreating", "tdProducts", "ProductID=@ProductID", oParams, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					// Non-short-circuit OR, so both sides are always evaluated. A sub-assembly is
 					// priced as a bought-in product unless dissolving is requested and
 					// NoPPSSubOrderCreating is not -1.
@@ -174,7 +174,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 						oObject = new CalculationObject();
 						// The entity of the item is taken from the position type's EntityName, for
 						// example "Products" for article positions.
-						oObject.sEntityID = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tdComponentPosTypes", "ComponentPosTypeID=" + oPos.oMember.get_sProp("ComponentPosTypeID", ""), "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+						oObject.sEntityID = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tdComponentPosTypes", "ComponentPosTypeID=" + oPos.oMember.get_sProp("ComponentPosTypeID", ""), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						oObject.cBaseQuantity = cCalcQuantity * oPos.oMember.get_cProp("BaseQuantity", 0);
 						oObject.sRecordID = oPos.oMember.get_sProp("ReferenceKeyID", "");
 						oObject.cParentQuantity = cCalcQuantity * 1;
@@ -185,7 +185,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 						if (oObject.sEntityID == "Products" && bVariantProductID.Value)
 						{
 							//Pr체fen ob die PositionsID eine Variante hat
-							if (DataMethods.gbDBExists(oClientInfo, "*", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID", "d.Mandetory=-1 AND pd.ProductID=" + oPos.oMember.get_sProp("ReferenceKeyID", ""), Sys.Data.PublicEnums.wfEnumDataSources.enDatabase))
+							if (DataMethods.gbDBExists(oClientInfo, "*", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID", "d.Mandetory=-1 AND pd.ProductID=" + oPos.oMember.get_sProp("ReferenceKeyID", ""), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
 							{
 								// The variant is built from the component's variant, with the
 								// position's maintained variant as fallback per dimension.
@@ -344,7 +344,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 					if (oPos.oMember.get_lProp("ComponentPosTypeID", 0) != 1)
 					{ // 1=Kopf
 						oObject = new CalculationObject();
-						oObject.sEntityID = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tdComponentPosTypes", "ComponentPosTypeID=" + oPos.oMember.get_sProp("ComponentPosTypeID", ""), "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+						oObject.sEntityID = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tdComponentPosTypes", "ComponentPosTypeID=" + oPos.oMember.get_sProp("ComponentPosTypeID", ""), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						oObject.cBaseQuantity = cCalcQuantity * oPos.oMember.get_cProp("BaseQuantity", 0);
 						oObject.cParentQuantity = cCalcQuantity;
 						oObject.sRecordID = oPos.oMember.get_sProp("ReferenceKeyID", "");
@@ -407,7 +407,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			sJoin = "tdProductionOrderCosts";
 			sFilter = "tdProductionOrderCosts.ProductionOrderID=" + lPPSOrderID.ToString() + " AND tdProductionOrderCosts.ProductionOrderPosStateID=0";
 			sGroup = "tdProductionOrderCosts.ProductionOrderPosID";
-			rsProductionOrderCost = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductionOrderCosts.ProductionOrderPosID,RecordTypeID", sJoin, sFilter, sGroup+",RecordTypeID", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+			rsProductionOrderCost = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductionOrderCosts.ProductionOrderPosID,RecordTypeID", sJoin, sFilter, sGroup+",RecordTypeID", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rsProductionOrderCost.EOF)
 			{
 				oObject = new CalculationObject();
@@ -440,12 +440,12 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			sJoin = "tdPPSOrderCalculation";
 			sFilter = "PPSOrderID=" + lPPSOrderID.ToString();
 			sGroup = "PPSOrderPosID";
-			rsPPSOrderCost = DataMethods.grsGetDBRecordset(oClientInfo, "PPSOrderPosID,RecordTypeID", sJoin, sFilter, sGroup+",RecordTypeID", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+			rsPPSOrderCost = DataMethods.grsGetDBRecordset(oClientInfo, "PPSOrderPosID,RecordTypeID", sJoin, sFilter, sGroup+",RecordTypeID", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rsPPSOrderCost.EOF)
 			{
 				if (bWithPPSSubOrders && rsPPSOrderCost["RecordTypeID"].lValue == 6)
 				{
-					Int32 lPPSSubOrderID = DataMethods.glGetDBValue(oClientInfo, "PPSSubOrderID", "tdPPSOrderPositions", "PPSOrderPosID=" + rsPPSOrderCost["PPSOrderPosid"].lValue.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+					Int32 lPPSSubOrderID = DataMethods.glGetDBValue(oClientInfo, "PPSSubOrderID", "tdPPSOrderPositions", "PPSOrderPosID=" + rsPPSOrderCost["PPSOrderPosid"].lValue.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (lPPSSubOrderID > 0)
 					{
 						// The nested call uses the short overload, so sub-orders are expanded only
@@ -488,7 +488,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 		/// </summary>
 		public static bool gbCopyPosition(ClientInfo oClientInfo, Int32 lSchemeID, Int32 lSourceVersionID, Int32 lTargetVersionID)
 		{
-			Recordset rsPositionIDs = DataMethods.grsGetDBRecordset(oClientInfo, "PosID", "tdCalculationDefinition", "SchemaID=" + lSchemeID.ToString() + " AND VersionID=" + lSourceVersionID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+			Recordset rsPositionIDs = DataMethods.grsGetDBRecordset(oClientInfo, "PosID", "tdCalculationDefinition", "SchemaID=" + lSchemeID.ToString() + " AND VersionID=" + lSourceVersionID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			XmlDocument oXMLDoc = new XmlDocument();
 			XmlNode oRecordset;
 			while (!rsPositionIDs.EOF)
@@ -497,28 +497,28 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 				// this one through the override arguments of gbInsertFromXML.
 				Int32 lNewPosID = RecordID.glGetNextRecordID(oClientInfo, "tdCalculationDefinition");
 
-				Recordset rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinition", "SchemaID=" + lSchemeID.ToString() + " AND VersionID=" + lSourceVersionID.ToString() + " AND PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+				Recordset rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinition", "SchemaID=" + lSchemeID.ToString() + " AND VersionID=" + lSourceVersionID.ToString() + " AND PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				string sXMLString = DataTools.gsRecordset2XmlCData(rsDetail, true);
 				oXMLDoc.loadXML(sXMLString);
 				oRecordset = oXMLDoc.selectSingleNode("//RECORDSET");
 				DataTools.gbInsertFromXML(oClientInfo, "tdCalculationDefinition", oRecordset, "VersionID,PosID", DataTypeFunctions.gsCStr(lTargetVersionID) + "," + lNewPosID.ToString());
 
 				// Direct Cost
-				rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinitionDetailDirectCost", "PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+				rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinitionDetailDirectCost", "PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				sXMLString = DataTools.gsRecordset2XmlCData(rsDetail, true);
 				oXMLDoc.loadXML(sXMLString);
 				oRecordset = oXMLDoc.selectSingleNode("//RECORDSET");
 				DataTools.gbInsertFromXML(oClientInfo, "tdCalculationDefinitionDetailDirectCost", oRecordset, "PosID", DataTypeFunctions.gsCStr(lNewPosID));
 
 				// Indirect Cost
-				rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinitionDetailIndirectCost", "PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+				rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinitionDetailIndirectCost", "PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				sXMLString = DataTools.gsRecordset2XmlCData(rsDetail, true);
 				oXMLDoc.loadXML(sXMLString);
 				oRecordset = oXMLDoc.selectSingleNode("//RECORDSET");
 				DataTools.gbInsertFromXML(oClientInfo, "tdCalculationDefinitionDetailIndirectCost", oRecordset, "PosID", DataTypeFunctions.gsCStr(lNewPosID));
 
 				// Summary
-				rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinitionDetailSum", "PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+				rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinitionDetailSum", "PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				sXMLString = DataTools.gsRecordset2XmlCData(rsDetail, true);
 				oXMLDoc.loadXML(sXMLString);
 				oRecordset = oXMLDoc.selectSingleNode("//RECORDSET");
@@ -527,15 +527,15 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			}
 
 			//Update RefPosID
-			Recordset rsIndCostRefPos = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinition.PosID,refposid", "tdCalculationDefinitionDetailIndirectCost  inner join tdCalculationDefinition  on tdCalculationDefinition.posid = tdCalculationDefinitionDetailIndirectCost.posid", "refposid <> 0  and schemaid=" + lSchemeID.ToString() + " and Versionid=" + lTargetVersionID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+			Recordset rsIndCostRefPos = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinition.PosID,refposid", "tdCalculationDefinitionDetailIndirectCost  inner join tdCalculationDefinition  on tdCalculationDefinition.posid = tdCalculationDefinitionDetailIndirectCost.posid", "refposid <> 0  and schemaid=" + lSchemeID.ToString() + " and Versionid=" + lTargetVersionID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			int lNewRefPosID, lOldRefPosID;
 			while (!rsIndCostRefPos.EOF)
 			{
 				if (rsIndCostRefPos["refposid"].lValue != 0)
 				{
-					lOldRefPosID = DataMethods.glGetDBValue(oClientInfo, "PosIndex", "tdCalculationDefinition", "PosID=" + rsIndCostRefPos["refposid"].lValue.ToString() + " AND Schemaid=" + lSchemeID.ToString() + " AND VersionID=" + lSourceVersionID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+					lOldRefPosID = DataMethods.glGetDBValue(oClientInfo, "PosIndex", "tdCalculationDefinition", "PosID=" + rsIndCostRefPos["refposid"].lValue.ToString() + " AND Schemaid=" + lSchemeID.ToString() + " AND VersionID=" + lSourceVersionID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					// When no match is found, this yields 0 and RefPosID is set to 0.
-					lNewRefPosID = DataMethods.glGetDBValue(oClientInfo, "PosiD", "tdCalculationDefinition", "PosIndex=" + lOldRefPosID.ToString() + " AND Schemaid=" + lSchemeID.ToString() + " AND VersionID=" + lTargetVersionID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+					lNewRefPosID = DataMethods.glGetDBValue(oClientInfo, "PosiD", "tdCalculationDefinition", "PosIndex=" + lOldRefPosID.ToString() + " AND Schemaid=" + lSchemeID.ToString() + " AND VersionID=" + lTargetVersionID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					DataMethods2.glDBUpdate(oClientInfo, "tdCalculationDefinitionDetailIndirectCost", "RefPosID=" + lNewRefPosID.ToString(), "PosID=" + rsIndCostRefPos["PosID"].lValue.ToString());
 				}
 				rsIndCostRefPos.MoveNext();
@@ -571,7 +571,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 		{
 			try
 			{
-				FastRecordset frsVersion = DataMethods.gfrsGetFastRecordset(oClientInfo, "VersionID, VersionDesc", "tdCalculationSchemeVersions", "SchemeID=" + lSourceSchemeID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+				FastRecordset frsVersion = DataMethods.gfrsGetFastRecordset(oClientInfo, "VersionID, VersionDesc", "tdCalculationSchemeVersions", "SchemeID=" + lSourceSchemeID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				while (!frsVersion.EOF)
 				{
 					Int32 lSourceVersionID = frsVersion[0].lValue;
@@ -609,14 +609,14 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 
 			string strTargetSchemeID = "<SchemaID>" + lTargetSchemeID.ToString() + "</SchemaID>";
 
-			rsPositionIDs = DataMethods.grsGetDBRecordset(oClientInfo, "PosID", "tdCalculationDefinition", "SchemaID=" + lSourceSchemeID.ToString() + " AND VersionID=" + lSourceVersionID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+			rsPositionIDs = DataMethods.grsGetDBRecordset(oClientInfo, "PosID", "tdCalculationDefinition", "SchemaID=" + lSourceSchemeID.ToString() + " AND VersionID=" + lSourceVersionID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			XmlDocument oXMLDoc = new XmlDocument();
 			XmlNode oRecordset;
 			while (!rsPositionIDs.EOF)
 			{
 				Int32 lNewPosID = RecordID.glGetNextRecordID(oClientInfo, "tdCalculationDefinition");
 
-				Recordset rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinition", "SchemaID=" + lSourceSchemeID.ToString() + " AND VersionID=" + lSourceVersionID.ToString() + " AND PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+				Recordset rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinition", "SchemaID=" + lSourceSchemeID.ToString() + " AND VersionID=" + lSourceVersionID.ToString() + " AND PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				string sXMLString = DataTools.gsRecordset2XmlCData(rsDetail, true);
 				sXMLString = sXMLString.Replace(strSourceSchemeID,strTargetSchemeID);
 				oXMLDoc.loadXML(sXMLString);
@@ -624,7 +624,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 				DataTools.gbInsertFromXML(oClientInfo, "tdCalculationDefinition", oRecordset, "VersionID,PosID", DataTypeFunctions.gsCStr(lTargetVersionID) + "," + lNewPosID.ToString());
 
 				// Direct Cost
-				rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinitionDetailDirectCost", "PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+				rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinitionDetailDirectCost", "PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				sXMLString = DataTools.gsRecordset2XmlCData(rsDetail, true);
 				sXMLString = sXMLString.Replace(strSourceSchemeID, strTargetSchemeID);
 				oXMLDoc.loadXML(sXMLString);
@@ -632,7 +632,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 				DataTools.gbInsertFromXML(oClientInfo, "tdCalculationDefinitionDetailDirectCost", oRecordset, "PosID", DataTypeFunctions.gsCStr(lNewPosID));
 
 				// Indirect Cost
-				rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinitionDetailIndirectCost", "PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+				rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinitionDetailIndirectCost", "PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				sXMLString = DataTools.gsRecordset2XmlCData(rsDetail, true);
 				sXMLString = sXMLString.Replace(strSourceSchemeID, strTargetSchemeID);
 				oXMLDoc.loadXML(sXMLString);
@@ -640,7 +640,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 				DataTools.gbInsertFromXML(oClientInfo, "tdCalculationDefinitionDetailIndirectCost", oRecordset, "PosID", DataTypeFunctions.gsCStr(lNewPosID));
 
 				// Summary
-				rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinitionDetailSum", "PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+				rsDetail = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCalculationDefinitionDetailSum", "PosID=" + rsPositionIDs["PosID"].lValue.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				sXMLString = DataTools.gsRecordset2XmlCData(rsDetail, true);
 				sXMLString = sXMLString.Replace(strSourceSchemeID, strTargetSchemeID);
 				oXMLDoc.loadXML(sXMLString);
@@ -650,14 +650,14 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			}
 
 			//Update RefPosID
-			Recordset rsIndCostRefPos = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinition.PosID,refposid", "tdCalculationDefinitionDetailIndirectCost  inner join tdCalculationDefinition  on tdCalculationDefinition.posid = tdCalculationDefinitionDetailIndirectCost.posid", "refposid <> 0  and schemaid=" + lTargetSchemeID.ToString() + " and Versionid=" + lTargetVersionID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+			Recordset rsIndCostRefPos = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinition.PosID,refposid", "tdCalculationDefinitionDetailIndirectCost  inner join tdCalculationDefinition  on tdCalculationDefinition.posid = tdCalculationDefinitionDetailIndirectCost.posid", "refposid <> 0  and schemaid=" + lTargetSchemeID.ToString() + " and Versionid=" + lTargetVersionID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			int lNewRefPosID, lOldRefPosID;
 			while (!rsIndCostRefPos.EOF)
 			{
 				if (rsIndCostRefPos["refposid"].lValue != 0)
 				{
-					lOldRefPosID = DataMethods.glGetDBValue(oClientInfo, "PosIndex", "tdCalculationDefinition", "PosID=" + rsIndCostRefPos["refposid"].lValue.ToString() + " AND Schemaid=" + lSourceSchemeID.ToString() + " AND VersionID=" + lSourceVersionID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
-					lNewRefPosID = DataMethods.glGetDBValue(oClientInfo, "PosiD", "tdCalculationDefinition", "PosIndex=" + lOldRefPosID.ToString() + " AND Schemaid=" + lTargetSchemeID.ToString() + " AND VersionID=" + lTargetVersionID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+					lOldRefPosID = DataMethods.glGetDBValue(oClientInfo, "PosIndex", "tdCalculationDefinition", "PosID=" + rsIndCostRefPos["refposid"].lValue.ToString() + " AND Schemaid=" + lSourceSchemeID.ToString() + " AND VersionID=" + lSourceVersionID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					lNewRefPosID = DataMethods.glGetDBValue(oClientInfo, "PosiD", "tdCalculationDefinition", "PosIndex=" + lOldRefPosID.ToString() + " AND Schemaid=" + lTargetSchemeID.ToString() + " AND VersionID=" + lTargetVersionID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					DataMethods2.glDBUpdate(oClientInfo, "tdCalculationDefinitionDetailIndirectCost", "RefPosID=" + lNewRefPosID.ToString(), "PosID=" + rsIndCostRefPos["PosID"].lValue.ToString());
 				}
 				rsIndCostRefPos.MoveNext();
@@ -671,7 +671,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 		/// </summary>
 		public static bool gbDeleteVersion(ClientInfo oClientInfo, Int32 lSchemeID, Int32 lVersionID)
 		{
-			Recordset rsPositionIDs = DataMethods.grsGetDBRecordset(oClientInfo, "PosID", "tdCalculationDefinition", "SchemaID=" + lSchemeID.ToString() + " AND VersionID=" + lVersionID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+			Recordset rsPositionIDs = DataMethods.grsGetDBRecordset(oClientInfo, "PosID", "tdCalculationDefinition", "SchemaID=" + lSchemeID.ToString() + " AND VersionID=" + lVersionID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rsPositionIDs.EOF)
 			{
 				Int32 lPosID = rsPositionIDs["PosID"].lValue;
@@ -698,9 +698,9 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 		private static Int32 mlGetVariantID(ClientInfo oClientInfo, Int32 lComponentVariantID, Int32 lProductID, Int32 lStandardVariantID)
 		{
 			Recordset rsComponentVariant, rsProductDimensions, rsProductStdVariant;
-			rsComponentVariant = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionCombinations", "VariantID=" + lComponentVariantID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
-			rsProductDimensions = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID", "d.Mandetory=-1 AND pd.ProductID=" + lProductID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
-			rsProductStdVariant = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionCombinations", "VariantID=" + lStandardVariantID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.enDatabase);
+			rsComponentVariant = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionCombinations", "VariantID=" + lComponentVariantID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			rsProductDimensions = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID", "d.Mandetory=-1 AND pd.ProductID=" + lProductID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			rsProductStdVariant = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDimensionCombinations", "VariantID=" + lStandardVariantID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			string sVariantKey = "";
 
 			while (!rsProductDimensions.EOF)

@@ -91,7 +91,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
                     sInfo = Entities.gsGetEntityDesc(oClientInfo, "CostTypes", lCostTypeID) + " - " + Entities.gsGetEntityDesc(oClientInfo, msEntity, oObject.sRecordID);
 					// Appends the component number found by the record ID for component position
 					// type 3.
-					sInfo += "(" + DataMethods.gsGetDBValue(oClientInfo, "c.ComponentNumber", "tdComponents c INNER JOIN tdComponentPos cp ON c.ComponentID=cp.ComponentID", "cp.ComponentPosTypeID=3 AND cp.ReferenceKeyID=" + DataTypeFunctions.glCInt(oObject.sRecordID).ToString(), "", PublicEnums.wfEnumDataSources.wfSQLData)+")";
+					sInfo += "(" + DataMethods.gsGetDBValue(oClientInfo, "c.ComponentNumber", "tdComponents c INNER JOIN tdComponentPos cp ON c.ComponentID=cp.ComponentID", "cp.ComponentPosTypeID=3 AND cp.ReferenceKeyID=" + DataTypeFunctions.glCInt(oObject.sRecordID).ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData)+")";
 					break;
 				case "Products":
                     sInfo = Entities.gsGetEntityDesc(oClientInfo, "CostTypes", lCostTypeID) + " - " + Entities.gsGetEntityDesc(oClientInfo, msEntity, oObject.sRecordID);
@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 					// positive number.
 					if(DataTypeFunctions.glCInt(oObject.sEntityReferenceKey) > 0)
 					{
-                        sInfo += "(" + DataMethods.gsGetDBValue(oClientInfo, "c.ComponentNumber", "tdComponents c INNER JOIN tdComponentPos cp ON c.ComponentID=cp.ComponentID", "cp.ComponentPosID=" + DataTypeFunctions.glCInt(oObject.sEntityReferenceKey).ToString(), "", PublicEnums.wfEnumDataSources.wfSQLData) + ")";
+                        sInfo += "(" + DataMethods.gsGetDBValue(oClientInfo, "c.ComponentNumber", "tdComponents c INNER JOIN tdComponentPos cp ON c.ComponentID=cp.ComponentID", "cp.ComponentPosID=" + DataTypeFunctions.glCInt(oObject.sEntityReferenceKey).ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData) + ")";
 					}
 					break;
 				default:

@@ -139,7 +139,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 				else
 				{
 					string sProductGroupTree=DataMethods.gsGetDBValue(oClientInfo,"ProductGroupTree","tdProductGroups",
-						"ProductGroupName=" + DataTools.gsStr2Sql(sGroup),"",wfEnumDataSources.wfRDB);
+						"ProductGroupName=" + DataTools.gsStr2Sql(sGroup),"",wfEnumDataSources.wfDataSourceData);
 
 					// Subgroups match by prefix of the group tree path. A group without a tree
 					// path falls back to an exact group match.
@@ -178,7 +178,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			fsResult = new FastString();			
 				
 			i=0;
-			rs= DataMethods.gfrsGetFastRecordset(oClientInfo, "c.ComponentID", sFrom,sWhere,"","", wfEnumDataSources.wfRDB);
+			rs= DataMethods.gfrsGetFastRecordset(oClientInfo, "c.ComponentID", sFrom,sWhere,"","", wfEnumDataSources.wfDataSourceData);
 			while(!rs.EOF)
 			{
 				// The result is a semicolon-separated list of component IDs. It is empty when
@@ -240,7 +240,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			oCalcObj.gbLoad(oClientInfo,lCalculationSchemeID,lCalculationVersionID);
 
 			Recordset rs=DataMethods.grsGetDBRecordset(oClientInfo,"ProductID,VariantID","tdComponents","ComponentID=" + DataTypeFunctions.glCInt(sItemID).ToString(),"","",
-				wfEnumDataSources.wfRDB);
+				wfEnumDataSources.wfDataSourceData);
 
 			int lProductID=rs["ProductID"].lValue;
 			int lVariantID=rs["VariantID"].lValue;
@@ -251,7 +251,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			// and txtQuantity is used only when that is zero.
 			if(XmlFunctions.gsGetXMLSubNodeText(oNode,"chkUseProposalQuantity","")=="-1")
 			{
-				cQuantity=DataMethods.gcGetDBValue(oClientInfo,"ProposalQuantity","tdProducts","ProductID=" + lProductID.ToString(),Decimal.Zero,wfEnumDataSources.wfRDB);
+				cQuantity=DataMethods.gcGetDBValue(oClientInfo,"ProposalQuantity","tdProducts","ProductID=" + lProductID.ToString(),Decimal.Zero,wfEnumDataSources.wfDataSourceData);
 					
 				if(cQuantity==Decimal.Zero)
 				{
@@ -283,9 +283,9 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 				return false;
 
 			// A failed calculation ends the item before any price is written.
-			int lRevenueBase=DataMethods.glGetDBValue(oClientInfo,"RevenueBase","tdProducts","ProductID=" + lProductID.ToString(),0,wfEnumDataSources.wfRDB);
-			int lDivisionDependency=DataMethods.glGetDBValue(oClientInfo,"DivisionDependency","tdProducts","ProductID=" + lProductID.ToString(),0,wfEnumDataSources.wfRDB);;
-			int lUpdateDivision=DataMethods.glGetDBValue(oClientInfo,"DivisionDependency","tdProducts","ProductID=" + lProductID.ToString(),0,wfEnumDataSources.wfRDB);;
+			int lRevenueBase=DataMethods.glGetDBValue(oClientInfo,"RevenueBase","tdProducts","ProductID=" + lProductID.ToString(),0,wfEnumDataSources.wfDataSourceData);
+			int lDivisionDependency=DataMethods.glGetDBValue(oClientInfo,"DivisionDependency","tdProducts","ProductID=" + lProductID.ToString(),0,wfEnumDataSources.wfDataSourceData);;
+			int lUpdateDivision=DataMethods.glGetDBValue(oClientInfo,"DivisionDependency","tdProducts","ProductID=" + lProductID.ToString(),0,wfEnumDataSources.wfDataSourceData);;
 			
 			// A value of -1 means the client's current division is used.
 			if(lUpdateDivision==-1)
@@ -296,7 +296,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			
 			if(bCalcEK || bCalcEK2)
 			{
-				if(!DataMethods.gbGetDBValue(oClientInfo,"VariantPrices","tdProducts","ProductID=" + lProductID.ToString(),false,wfEnumDataSources.wfRDB))
+				if(!DataMethods.gbGetDBValue(oClientInfo,"VariantPrices","tdProducts","ProductID=" + lProductID.ToString(),false,wfEnumDataSources.wfDataSourceData))
 					lVariantID=0;
 				
 				try
@@ -409,7 +409,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 						+ " AND PriceListID=" + lPriceListID.ToString() + " AND VariantID=" + lVariantID.ToString());
 
 				rs=DataMethods.grsGetDBRecordset(oClientInfo,"CurrUnit, PriceType","tdPriceLists","PriceListID=" + lPriceListID.ToString(),"","",
-					wfEnumDataSources.wfRDB);
+					wfEnumDataSources.wfDataSourceData);
 
 				// The deletion above has already happened when a missing price list ends the item
 				// here with success.
@@ -516,7 +516,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			
 			// A tier is identified by product, list, variant and quantity. PriceID 0 means none
 			// exists yet, so an insert follows.
-			lPriceID= DataMethods.glGetDBValue(oClientInfo,"PriceID",sTable,sWhere,0,wfEnumDataSources.wfRDB);
+			lPriceID= DataMethods.glGetDBValue(oClientInfo,"PriceID",sTable,sWhere,0,wfEnumDataSources.wfDataSourceData);
 
 			if(lPriceID!=0)
 			{
@@ -582,7 +582,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 				" AND DivisionNr=0";
 
 			// The division 0 row is always ensured, whatever division is passed.
-			if(!DataMethods.gbDBExists(oClientInfo,"ProductID","tdProductStockInfo",sWhere,wfEnumDataSources.wfRDB))
+			if(!DataMethods.gbDBExists(oClientInfo,"ProductID","tdProductStockInfo",sWhere,wfEnumDataSources.wfDataSourceData))
 			{
 				string sSQL="INSERT INTO tdProductStockInfo(ProductID,VariantID,DivisionNr)  VALUES(" + 
 					lProductID.ToString() + ", " + lVariantID.ToString() + ", 0)";
@@ -593,7 +593,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 				" AND DivisionNr=" + lDivision.ToString();
 
 			// When lDivision is 0 this check finds the row just made and inserts nothing.
-			if(!DataMethods.gbDBExists(oClientInfo,"ProductID","tdProductStockInfo",sWhere,wfEnumDataSources.wfRDB))
+			if(!DataMethods.gbDBExists(oClientInfo,"ProductID","tdProductStockInfo",sWhere,wfEnumDataSources.wfDataSourceData))
 			{
 				string sSQL="INSERT INTO tdProductStockInfo(ProductID,VariantID,DivisionNr)  VALUES(" + 
 					lProductID.ToString() + ", " + lVariantID.ToString() + ", " + lDivision.ToString() +  " )";

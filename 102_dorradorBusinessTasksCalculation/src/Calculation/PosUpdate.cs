@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			XmlDocument xmlPosInfo;
 			DynamicObject oDynObject = new DynamicObject();
 			string sSQL;
-			string sPosType =  DataMethods.gsGetDBValue(oClientInfo, "PosType", "tdCalculationDefinition", "PosID=" + lPosID.ToString(), "", PublicEnums.wfEnumDataSources.csDataSourceEdit);
+			string sPosType =  DataMethods.gsGetDBValue(oClientInfo, "PosType", "tdCalculationDefinition", "PosID=" + lPosID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			string sCostType; //txtTargetCostType
 			string sShowSinglePrice; //chkShowSinglePrice
 
@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 						oDynObject.set_Prop("PosID", lPosID);
 						if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Calculation", "SavePosition", sPosType, oDynObject, ref sError))
 						{
-							oClientInfo.oErrors.bAdd(0, sError , "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.csError, 0);
+							oClientInfo.oErrors.bAdd(0, sError , "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 							return false;
 						}
 						break;
@@ -88,7 +88,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 
 				DataMethods2.glDBUpdate(oClientInfo, "tdCalculationDefinition", "TargetCostType= " +  DataTypeFunctions.glCInt(sCostType).ToString() + " ,ShowSinglePrice= " + DataTypeFunctions.glCInt(sShowSinglePrice).ToString(), "PosID=" + lPosID.ToString());
 
-				Recordset rstCalculationPosition = DataMethods.grsGetDBRecordset(oClientInfo, "SchemaID,VersionID", "tdCalculationDefinition", "PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.csDataSourceEdit);
+				Recordset rstCalculationPosition = DataMethods.grsGetDBRecordset(oClientInfo, "SchemaID,VersionID", "tdCalculationDefinition", "PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				int SchemaID = 0;
 				int VersionID = 0;
 
@@ -150,7 +150,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 		/// </summary>
 		public static string gsPosDetailInfo(ClientInfo oClientInfo, int lPosID)
 		{
-			string sPosType = DataMethods.gsGetDBValue(oClientInfo, "PosType", "tdCalculationDefinition", "PosID=" + lPosID.ToString(), "", PublicEnums.wfEnumDataSources.csDataSourceEdit);
+			string sPosType = DataMethods.gsGetDBValue(oClientInfo, "PosType", "tdCalculationDefinition", "PosID=" + lPosID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			Recordset rstResult;
 			string sError = "";
 			DynamicObject oDynObject = new DynamicObject();
@@ -162,23 +162,23 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 					case "DirectCost":
 						// The right join still returns the definition row when no detail row
 						// exists yet, so a new line loads with empty detail fields.
-						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinitionDetailDirectCost.*,TargetCostType,PriceListPrice,SchemaID,ShowSinglePrice", "tdCalculationDefinitionDetailDirectCost right join tdCalculationDefinition on tdCalculationDefinitionDetailDirectCost.PosID = tdCalculationDefinition.PosID", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.csDataSourceEdit);
+						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinitionDetailDirectCost.*,TargetCostType,PriceListPrice,SchemaID,ShowSinglePrice", "tdCalculationDefinitionDetailDirectCost right join tdCalculationDefinition on tdCalculationDefinitionDetailDirectCost.PosID = tdCalculationDefinition.PosID", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 						return DataTools.gsRecord2Xml(rstResult);
 					case "IndirectCost":
-						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinitionDetailIndirectCost.*,TargetCostType,PriceListPrice,SchemaID,VersionID,ShowSinglePrice", "tdCalculationDefinitionDetailIndirectCost  right join tdCalculationDefinition on tdCalculationDefinitionDetailIndirectCost.PosID = tdCalculationDefinition.PosID", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.csDataSourceEdit);
+						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinitionDetailIndirectCost.*,TargetCostType,PriceListPrice,SchemaID,VersionID,ShowSinglePrice", "tdCalculationDefinitionDetailIndirectCost  right join tdCalculationDefinition on tdCalculationDefinitionDetailIndirectCost.PosID = tdCalculationDefinition.PosID", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 						return DataTools.gsRecord2Xml(rstResult);
 					case "Sum":
-						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinitionDetailSum.*,TargetCostType,PriceListPrice,SchemaID,ShowSinglePrice", "tdCalculationDefinitionDetailSum  right join tdCalculationDefinition on tdCalculationDefinitionDetailSum.PosID = tdCalculationDefinition.PosID", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.csDataSourceEdit);
+						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinitionDetailSum.*,TargetCostType,PriceListPrice,SchemaID,ShowSinglePrice", "tdCalculationDefinitionDetailSum  right join tdCalculationDefinition on tdCalculationDefinitionDetailSum.PosID = tdCalculationDefinition.PosID", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 						return DataTools.gsRecord2Xml(rstResult);
 					case "Group":
-						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "TargetCostType,PriceListPrice,ShowSinglePrice", "tdCalculationDefinition", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.csDataSourceEdit);
+						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "TargetCostType,PriceListPrice,ShowSinglePrice", "tdCalculationDefinition", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 						return DataTools.gsRecord2Xml(rstResult);
 					default:
 						oDynObject.set_Prop("PosID", lPosID);
 						oDynObject.set_Prop("PosType", sPosType);
 						if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Calculation", "LoadPosDetail", sPosType, oDynObject, ref sError))
 						{
-							oClientInfo.oErrors.bAdd(0, sError, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.csError, 0);
+							oClientInfo.oErrors.bAdd(0, sError, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 							return "";
 						}
 						break;

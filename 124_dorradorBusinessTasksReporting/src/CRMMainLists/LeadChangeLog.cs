@@ -60,8 +60,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
                 string sLeadDesc;
                 string sLeadNumber;
                 nLeadID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));
-                sLeadDesc = DataMethods.gsGetDBValue(oClientInfo, "LeadDesc", "tdLeads", "LeadID=" + nLeadID, "", PublicEnums.wfEnumDataSources.dsTransaction);
-                sLeadNumber = DataMethods.gsGetDBValue(oClientInfo, "LeadNumber", "tdLeads", "LeadID=" + nLeadID, "", PublicEnums.wfEnumDataSources.dsTransaction);
+                sLeadDesc = DataMethods.gsGetDBValue(oClientInfo, "LeadDesc", "tdLeads", "LeadID=" + nLeadID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                sLeadNumber = DataMethods.gsGetDBValue(oClientInfo, "LeadNumber", "tdLeads", "LeadID=" + nLeadID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 lRecordNumber++;
                 sResult = "<br><br>(" + lRecordNumber + ") " + sLeadNumber + ", " + sLeadDesc;
@@ -152,7 +152,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
             asContactResults = new string[] { "Offen", "Gewonnen", "Verloren", "Abgelaufen" };
             Dictionary.gbTranslateArray(oClientInfo, ref asContactResults);
 
-            rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, System.Convert.ToInt32(PageSize), sField, msGetTables(oClientInfo, sParams), sClause, "", sOrder, PublicEnums.wfEnumDataSources.dsTransaction);
+            rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, System.Convert.ToInt32(PageSize), sField, msGetTables(oClientInfo, sParams), sClause, "", sOrder, PublicEnums.wfEnumDataSources.wfDataSourceData);
             while ( !rs.EOF )
             {
                 LeadID = rs["hiddenLeadID"].lValue;
@@ -208,7 +208,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
                 sStr.bAppend("</tr>" + StringFunctions.vbCrLf());
                 sStr.bAppend("</table>" + StringFunctions.vbCrLf());
                 rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "lt.TransferDate,a.Matchcode,lts.StateDesc", "tdLeadTransfers lt LEFT JOIN tdPartners p ON lt.PartnerID=p.PartnerID " +
-                                                    " LEFT JOIN tdAddresses a ON p.AddressID=a.AddressID LEFT JOIN tdLeadTransferStates lts ON lt.TransferState=lts.StateID", "LeadID=" + LeadID, "", "TransferDate", PublicEnums.wfEnumDataSources.dsTransaction);
+                                                    " LEFT JOIN tdAddresses a ON p.AddressID=a.AddressID LEFT JOIN tdLeadTransferStates lts ON lt.TransferState=lts.StateID", "LeadID=" + LeadID, "", "TransferDate", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if ( !rs2.EOF )
                 {
                     sStr.bAppend("<br>");
@@ -237,7 +237,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
                 {
                     sClause = sClause.gsClauseAnd("l.ChangeDate<" + dtDateTo.AddDays(1).gs2Sql());
                 }
-                rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "l.ChangeDate,du.UserName, lv.FieldName, lv.ValueOld, lv.ValueNew", "tsChangeLog l LEFT JOIN tsChangeLogValues lv ON l.LogID=lv.LogID LEFT JOIN tsDatabaseUsers du ON l.UserName=du.UserInitials", sClause, "", "l.ChangeDate", PublicEnums.wfEnumDataSources.dsTransaction);
+                rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "l.ChangeDate,du.UserName, lv.FieldName, lv.ValueOld, lv.ValueNew", "tsChangeLog l LEFT JOIN tsChangeLogValues lv ON l.LogID=lv.LogID LEFT JOIN tsDatabaseUsers du ON l.UserName=du.UserInitials", sClause, "", "l.ChangeDate", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if ( !rs2.EOF )
                 {
                     sStr.bAppend("<br>");
@@ -318,7 +318,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
                     sClause = sClause.gsClauseAnd("(ContactDate<" + dtDateTo.AddDays(1).gs2Sql() + " OR CreationDate<" + dtDateTo.AddDays(1).gs2Sql() + ")");
                 }
                 rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "ContactDate,ContactDesc,ContactDescText", 
-                            "tdSalesContacts", sClause, "", "ContactDate,ContactID", PublicEnums.wfEnumDataSources.dsTransaction);
+                            "tdSalesContacts", sClause, "", "ContactDate,ContactID", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if ( !rs2.EOF )
                 {
                     sStr.bAppend("<br>");
@@ -365,7 +365,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
             string sClause;
 
             sClause = msGetClause(oClientInfo, sParams);
-            RetVal = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), sClause, "*", PublicEnums.wfEnumDataSources.dsTransaction);
+            RetVal = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), sClause, "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if ( RetVal > 0 )
             {
                 PageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.PageSizeReport);

@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
                 // "L.AddressID=n".
                 if (wfData.Extensions.bIsNotNullOrEmpty(sSQLClause))
                     sSQLClause = sSQLClause + " AND ";
-                rs = wfData.DataMethods.grsGetDBRecordset(oClientInfo, sSQLFields, sSQLTables, sSQLClause + " L.AddressID=" + lEntityLeads, "", sSQLOrder, wfData.PublicEnums.wfEnumDataSources.wfCRMDataSource);
+                rs = wfData.DataMethods.grsGetDBRecordset(oClientInfo, sSQLFields, sSQLTables, sSQLClause + " L.AddressID=" + lEntityLeads, "", sSQLOrder, wfData.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!rs.EOF)
                 {
                     // The string starts with this literal token. Every translated label is always
@@ -131,7 +131,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
             sSQLClause = msGetClause(oClientInfo, sParams);
             sSQLOrder = msGetOrder(sParams);
 
-            rs = wfData.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSQLFields, sSQLTables, sSQLClause, "", sSQLOrder, wfData.PublicEnums.wfEnumDataSources.wfCRMDataSource);
+            rs = wfData.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSQLFields, sSQLTables, sSQLClause, "", sSQLOrder, wfData.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rs.EOF)
             {
@@ -187,7 +187,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
 
             sSQLClause = msGetClause(oClientInfo, sParams);
             sSQLTables = " tdPartners P INNER JOIN " + " tdLeadTransfers LT ON P.PartnerID = LT.PartnerID INNER JOIN " + " tdAddresses A_1 ON P.AddressID = A_1.AddressID LEFT OUTER JOIN " + " tdLeadTransferStates LTST ON LT.TransferState = LTST.StateID LEFT OUTER JOIN " + " tdLeads L INNER JOIN " + " tdAddresses A ON L.AddressID = A.AddressID ON LT.LeadID = L.LeadID LEFT OUTER JOIN " + " tdLeadStates LST ON L.LeadState = LST.StateID LEFT OUTER JOIN " + " tdLeadSources LS ON L.LeadSource = LS.SourceID ";
-            lRecordCount = wfData.DataMethods.glGetDBCount(oClientInfo, sSQLTables, sSQLClause, "*", wfData.PublicEnums.wfEnumDataSources.wfCRMDataSource);
+            lRecordCount = wfData.DataMethods.glGetDBCount(oClientInfo, sSQLTables, sSQLClause, "*", wfData.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (lRecordCount > 0)
             {

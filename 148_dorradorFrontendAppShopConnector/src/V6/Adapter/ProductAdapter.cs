@@ -54,7 +54,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             // The shop is resolved from the profile. If no profile row exists the default 0 is
             // passed on as the shop ID.
             var lShopID = DataMethods.glGetDBValue(oClientInfo, "ShopID", "tdSCProductProfiles",
-                                                   $"ProductProfileID={lProductProfileID}", 0, PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                   $"ProductProfileID={lProductProfileID}", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
             if (resource.Delete(oClientInfo, lShopID, sShopProductID))
@@ -64,10 +64,10 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                 // is logged as a success, not an error.
                 if (!oShopConnectorProduct.bLoad(oClientInfo, lShopID, sShopProductID))
                 {
-                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, $"Variante nur im Shop angelegt: ({sShopProductID})", null, lShopID, wfEnumEventLogEntryTypes.Success);
+                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, $"Variante nur im Shop angelegt: ({sShopProductID})", null, lShopID, wfEnumEventLogEntryTypes.Information);
                 }
                 var sShopID = oShopConnectorProduct.oMember.get_sProp("ShopProductID", "");
-                ShopConnectorGeneral.CreateLogEntry(oClientInfo, $"Variante deaktiviert: ({sShopProductID})", null, lShopID, wfEnumEventLogEntryTypes.Success);
+                ShopConnectorGeneral.CreateLogEntry(oClientInfo, $"Variante deaktiviert: ({sShopProductID})", null, lShopID, wfEnumEventLogEntryTypes.Information);
 
             }
             return true;
@@ -88,7 +88,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             bool bIsUpdate = false;
             ProductEntity oProduct = null;
             int lShopID = DataMethods.glGetDBValue(oClientInfo, "ShopID", "tdSCProductProfiles",
-                                                  $"ProductProfileID={lProductProfileID}", 0, PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                  $"ProductProfileID={lProductProfileID}", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
             // Shop config and shop properties are required. Either failing to load adds a
@@ -127,7 +127,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             string sProductStockWarehouse = oShopConnectorProductProfile.oMember.get_sProp("ProductStockWarehouseID", "");
             int lPriceListID = oShopConnectorProductProfile.oMember.get_lProp("PriceListID", 0);
             int lPriceType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdPricelists",
-                                                     $"PriceListID={lPriceListID}", 0, PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                     $"PriceListID={lPriceListID}", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             int lProductStockCalc = oShopConnectorProductProfile.oMember.get_lProp("ProductStockCalc", 0);
             bool bExportProductLangOnly = oShopConnectorProductProfileProperties.oMember.get_bProp("ExportProductLangOnly", false);
 
@@ -147,7 +147,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             }
             else
             {
-                sLanguage = DataMethods.gsGetDBValue(oClientInfo, "LanguageID", "tdSCShopLanguages", $"ShopID={lShopID} AND ShopDefaultLanguage = -1", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+                sLanguage = DataMethods.gsGetDBValue(oClientInfo, "LanguageID", "tdSCShopLanguages", $"ShopID={lShopID} AND ShopDefaultLanguage = -1", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             int lProductExportStandardAttributeSetID = oShopConnectorConfigProperties.oMember.get_lProp("PruductExportStandardAttributeSetID", 0);
@@ -241,7 +241,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             List<ProductEntity.AdvancedPrice> oAdvancedPrices = new List<ProductEntity.AdvancedPrice>();//Staffelpreise
             // Only products flagged VariantPrices = -1 carry prices per variant. All others use
             // the product-level row, which has VariantID 0.
-            if (DataMethods.gbDBExists(oClientInfo, "ProductID", "tdProducts", $"VariantPrices=-1 and ProductID={lProductID}", PublicEnums.wfEnumDataSources.wfDsWriting))
+            if (DataMethods.gbDBExists(oClientInfo, "ProductID", "tdProducts", $"VariantPrices=-1 and ProductID={lProductID}", PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 dPrice = moGetBasePrice(oClientInfo, lShopID, lProductID, lVariantID, lPriceListID, lPriceType);
                 oAdvancedPrices = moGetTierPrices(oClientInfo, lShopID, lProductID, lVariantID, lPriceListID, sDefaultPriceRuleId);
@@ -260,7 +260,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
 
             // The currency is the shop's default currency row. An empty result is sent as an empty
             // currencyId.
-            string sCurrency = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopCurrencies", $"ShopID = {lShopID} AND ShopDefaultCurrency = -1", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+            string sCurrency = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopCurrencies", $"ShopID = {lShopID} AND ShopDefaultCurrency = -1", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Only the net price is set here, unlike the parent, which also sends gross. The tier
             // prices read above are not attached to the variant entity.
@@ -278,17 +278,17 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
 
             // Each dimension of the variant becomes a custom field, keyed by the shop dimension
             // code, holding the shop value of that variant.
-            Recordset oRecDimensionCombinations = DataMethods.grsGetDBRecordset(oClientInfo, "DimensionID", $"tdDimensionCombinations ", $"VariantID = {lVariantID}", "DimensionID", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+            Recordset oRecDimensionCombinations = DataMethods.grsGetDBRecordset(oClientInfo, "DimensionID", $"tdDimensionCombinations ", $"VariantID = {lVariantID}", "DimensionID", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oRecDimensionCombinations.EOF)
             {
                 try
                 {
                     int lDimensionID = oRecDimensionCombinations.get_Fields("DimensionID").lValue;
-                    string sDimensionCode = DataMethods.gsGetDBValue(oClientInfo, "ShopvalueCode", "tdSCDimensions", $"ShopID={lShopID} and DimensionID={lDimensionID}", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+                    string sDimensionCode = DataMethods.gsGetDBValue(oClientInfo, "ShopvalueCode", "tdSCDimensions", $"ShopID={lShopID} and DimensionID={lDimensionID}", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // This passes a whole SELECT tail as the table argument and an empty where. It
                     // relies on the helper concatenating the two.
-                    int lDimensionValueID = DataMethods.glGetDBValue(oClientInfo, "DimensionValueID", $"tdDimensionCombinations where VariantID = {lVariantID} and DimensionID= {lDimensionID}", "", 0, PublicEnums.wfEnumDataSources.wfDsWriting);
-                    string sDimensionValue = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCDimensionValues", $"ShopID={lShopID} and ShopDimensionID={lDimensionID} and DimensionValueID={lDimensionValueID}", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+                    int lDimensionValueID = DataMethods.glGetDBValue(oClientInfo, "DimensionValueID", $"tdDimensionCombinations where VariantID = {lVariantID} and DimensionID= {lDimensionID}", "", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    string sDimensionValue = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCDimensionValues", $"ShopID={lShopID} and ShopDimensionID={lDimensionID} and DimensionValueID={lDimensionValueID}", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // This uses the dictionary Add on CustomFields. A null CustomFields or a
                     // repeated code throws, which is caught per dimension and only logged.
                     oProduct.CustomFields.Add(sDimensionCode, sDimensionValue);
@@ -316,11 +316,11 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             {
                 if (bIsUpdate)
                 {
-                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, $"Variante aktualisiert: ({oProduct.ProductNumber})", null, lShopID, wfEnumEventLogEntryTypes.Success);
+                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, $"Variante aktualisiert: ({oProduct.ProductNumber})", null, lShopID, wfEnumEventLogEntryTypes.Information);
                 }
                 else
                 {
-                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, $"Variante angelegt: ({oProduct.ProductNumber})", null, lShopID, wfEnumEventLogEntryTypes.Success);
+                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, $"Variante angelegt: ({oProduct.ProductNumber})", null, lShopID, wfEnumEventLogEntryTypes.Information);
                 }
                 // The shop answer supplies both IDs. The returned entity's ID becomes the caller's
                 // oProduct.Id, which the parent compares against its existing variants.
@@ -368,7 +368,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                                     int lProductID)
         {
             int lShopID = DataMethods.glGetDBValue(oClientInfo, "ShopID", "tdSCProductProfiles",
-                                                   $"ProductProfileID={lProductProfileID}", 0, PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                   $"ProductProfileID={lProductProfileID}", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Mapping
             Dictionary<string, string> oFieldMapping =
@@ -403,7 +403,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             string sProductAssignmentAttribute = oShopConnectorConfig.oMember.get_sProp("ProductAssignmentAttribute", "");
 
             int lShopTypeVersionID = oShopConnectorConfig.oMember.get_lProp("ShopTypeVersionID", 0);
-            int lShopTypeID = DataMethods.glGetDBValue(oClientInfo, "ShopTypeID", "tdSCShopTypeVersions", $"ShopTypeVersionID={lShopTypeVersionID}", 0, PublicEnums.wfEnumDataSources.wfDsWriting);
+            int lShopTypeID = DataMethods.glGetDBValue(oClientInfo, "ShopTypeID", "tdSCShopTypeVersions", $"ShopTypeVersionID={lShopTypeVersionID}", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             bool bUpdateExistingProducts = oShopConnectorProductProfile.oMember.get_bProp("UpdateExistingProducts", false);
             bool bUpdateBasicFieldsOnly = oShopConnectorProductProfile.oMember.get_bProp("UpdateBasicFieldsOnly", false);
@@ -417,7 +417,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
 
             int lPriceListID = oShopConnectorProductProfile.oMember.get_lProp("PriceListID", 0);
             int lPriceType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdPricelists",
-                                                     $"PriceListID={lPriceListID}", 0, PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                     $"PriceListID={lPriceListID}", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             int lProductStockCalc = oShopConnectorProductProfile.oMember.get_lProp("ProductStockCalc", 0);
             bool bExportProductLangOnly = oShopConnectorProductProfileProperties.oMember.get_bProp("ExportProductLangOnly", false);
 
@@ -440,14 +440,14 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             }
             else
             {
-                sLanguage = DataMethods.gsGetDBValue(oClientInfo, "LanguageID", "tdSCShopLanguages", $"ShopID={lShopID} AND ShopDefaultLanguage = -1", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+                sLanguage = DataMethods.gsGetDBValue(oClientInfo, "LanguageID", "tdSCShopLanguages", $"ShopID={lShopID} AND ShopDefaultLanguage = -1", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             string sShopProductID = string.Empty;
             List<string> sExportWarnings = new List<string>();
             bool bIsUpdate = false;
 
-            string productNumber = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", $"ProductID={lProductID}", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+            string productNumber = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", $"ProductID={lProductID}", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             var oShopConnectorProduct = new ShopConnectorProduct();
             //bLoad prüft NICHT ob bereits übertragen
@@ -492,7 +492,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                     }
                     else
                     {
-                        string productMatchingAttributeValue = DataMethods.gsGetDBValue(oClientInfo, "ATTR_" + sProductAssignmentAttribute, "tdAttributeValues", $"RecordID={lProductID} AND EntityID=2000", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+                        string productMatchingAttributeValue = DataMethods.gsGetDBValue(oClientInfo, "ATTR_" + sProductAssignmentAttribute, "tdAttributeValues", $"RecordID={lProductID} AND EntityID=2000", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         ProductEntity oShopProduct = null;
                         try
                         {
@@ -520,7 +520,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             oProduct.ProductNumber = productNumber;
             // A product with at least one non-expired variant is exported as a parent. Its own
             // stock is not sent in the main payload, and its variants are exported after it.
-            if (DataMethods.gbDBExists(oClientInfo, "VariantID", "tdProductVariants", $"IsExpired = 0 and ProductID={lProductID}", PublicEnums.wfEnumDataSources.wfDsWriting))
+            if (DataMethods.gbDBExists(oClientInfo, "VariantID", "tdProductVariants", $"IsExpired = 0 and ProductID={lProductID}", PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 bConfigurableProduct = true;
             }
@@ -597,7 +597,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                 throw new Exception($"Fehler Artikelexport ({productNumber}) - Hat keinen Preis in der ausgewählten Preisliste({lPriceListID}).");
             }
 
-            string sCurrency = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopCurrencies", $"ShopID = {lShopID} AND ShopDefaultCurrency = -1", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+            string sCurrency = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopCurrencies", $"ShopID = {lShopID} AND ShopDefaultCurrency = -1", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Tax comes from the booking date and the buyer customer type, the same inputs used in
             // moGetBasePrice and moGetTierPrices.
@@ -734,11 +734,11 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             {
                 if (bIsUpdate)
                 {
-                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, $"Artikel aktualisiert: ({oProduct.ProductNumber})", null, lShopID, wfEnumEventLogEntryTypes.Success);
+                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, $"Artikel aktualisiert: ({oProduct.ProductNumber})", null, lShopID, wfEnumEventLogEntryTypes.Information);
                 }
                 else
                 {
-                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, $"Artikel angelegt: ({oProduct.ProductNumber})", null, lShopID, wfEnumEventLogEntryTypes.Success);
+                    ShopConnectorGeneral.CreateLogEntry(oClientInfo, $"Artikel angelegt: ({oProduct.ProductNumber})", null, lShopID, wfEnumEventLogEntryTypes.Information);
                 }
                 // The shop ID from the answer is stored as the link. On create this is the client
                 // GUID, unless the resource returns another one.
@@ -771,7 +771,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                     //sub-products
                     int stock = 0;
                     List<ProductEntity> exportedVariants = new();
-                    Recordset rec = DataMethods.grsGetDBRecordset(oClientInfo, "*", $"tdproductVariants ", $"ProductID = {lProductID} and IsExpired = 0 ", "", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+                    Recordset rec = DataMethods.grsGetDBRecordset(oClientInfo, "*", $"tdproductVariants ", $"ProductID = {lProductID} and IsExpired = 0 ", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     while (!rec.EOF)
                     {
@@ -904,7 +904,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             Recordset oDataProduct;
 
             string shopLanguage = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopLanguages",
-                                                $"ShopID={lShopID} AND LanguageID={sLanguage.gs2Sql()}", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                $"ShopID={lShopID} AND LanguageID={sLanguage.gs2Sql()}", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // A language that has no shop value aborts the export. Translations are keyed by that
             // shop value.
             if (shopLanguage.bIsNullOrEmpty())
@@ -925,7 +925,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             // with "Red" becomes "Shirt Red".
             if (lVariantID > 0)
             {
-                sVariantDesc = " " + DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", $"VariantID={lVariantID}", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+                sVariantDesc = " " + DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", $"VariantID={lVariantID}", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             // Without a language row for the product, base names and the web description are used.
@@ -936,7 +936,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
 
                 oDataProduct = DataMethods.grsGetDBRecordset(oClientInfo,
                                                              sFields, sTables, sWhere, "", "",
-                                                             PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                             PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (oDataProduct.EOF)
                     throw new Exception("Fehler beim Lesen der Produktdaten aus der Datenbank.");
                 else
@@ -959,7 +959,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
 
                 oDataProduct = DataMethods.grsGetDBRecordset(oClientInfo,
                                                              sFields, sTables, sWhere, "", "",
-                                                             PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                             PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (oDataProduct.EOF)
                     throw new Exception("Fehler beim Lesen der Produktdaten aus der Datenbank.");
                 else
@@ -1016,7 +1016,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                 sWhereClause = DataTools.gsClauseAnd(sWhereClause, $"TaxID={oDataProduct.get_Item("Taxation").lValue}");
                 // The tax ID is the shop value mapped to the product's taxation ID. An empty
                 // result makes Export throw.
-                oProduct.TaxId = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopTaxProducts", sWhereClause, "", PublicEnums.wfEnumDataSources.wfDsWriting);
+                oProduct.TaxId = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopTaxProducts", sWhereClause, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             return true;
         }
@@ -1138,7 +1138,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             sKatWhere = DataTools.gsClauseAnd(string.Empty, " tdProductCatalogProducts.ProductID=" + lProductID.ToString());
             sKatWhere = DataTools.gsClauseAnd(sKatWhere, " tdSCCatalogs.ShopID=" + lShopID.ToString());
             Recordset oKatRec = DataMethods.grsGetDBRecordset(oClientInfo, sKatFields, sKatTables, sKatWhere, "", "",
-                                                             PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                             PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The array is sized from RecordCount. This only fills correctly if the recordset
             // reports an exact count before reading.
             string[] sLongCatsRecords = new string[oKatRec.RecordCount];
@@ -1172,7 +1172,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
 
                 Recordset productImages = DataMethods.grsGetDBRecordset(oClientInfo,
                                                                fields, tables, where, "", "pd.PosID",
-                                                             PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                             PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (productImages.EOF) return null;
 
                 entities = new List<MediaEntity>();
@@ -1253,7 +1253,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             bool bErrorExist = false;
 
             var catalogTree = DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs",
-                                                   $"CatalogID={lProductCatalogID}", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                   $"CatalogID={lProductCatalogID}", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             string sWhere;
             // Subcatalogs are matched by tree range. For a tree value T, every tree from T up to,
             // but not including, the next sibling position is taken in.
@@ -1281,7 +1281,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
 
             Recordset oQueryRecordset1 = DataMethods.grsGetDBRecordset(oClientInfo,
                                                                         sql_fields1, sql_tables1, sWhere, "", "wsprod.ProductID",
-                                                                        PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                                        PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!oQueryRecordset1.EOF)
             {
@@ -1409,7 +1409,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             sWhere = DataTools.gsClauseAnd(sWhere, "tdPriceListProducts.Quantity=0");
 
             Recordset oRec = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, "", "Quantity",
-                                                           PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                           PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (!oRec.EOF)
             {
@@ -1448,18 +1448,18 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             if (lVariantID == 0)
             {
                 productNumber = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts",
-                                                         "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                         "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 shopProductId = DataMethods.gsGetDBValue(oClientInfo, "ShopProductID", "tdSCProducts",
-                                                                        "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                                        "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             else
             {
                 // This must match the "ProductID-VariantID" number used by VariantExport.
                 productNumber = lProductID.ToString() + "-" + lVariantID.ToString();
                 shopProductId = DataMethods.gsGetDBValue(oClientInfo, "ShopVariantID", "tdSCProducts",
-                                                                        "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                                        "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
-            ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Update SKU: " + productNumber, null, lShopID, wfEnumEventLogEntryTypes.Success);
+            ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Update SKU: " + productNumber, null, lShopID, wfEnumEventLogEntryTypes.Information);
 
             bool bOutOfStock = false;
             int lAvailableStock = Decimal.ToInt32(ShopConnectorProduct.gcGetProductAvailableStock(oClientInfo, lShopID, lProductID, lVariantID, sProductStockWarehouse,
@@ -1489,9 +1489,9 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
         /// </summary>
         protected List<ProductEntity.AdvancedPrice> moGetTierPrices(ClientInfo oClientInfo, int lShopID, int lProductID, int lVariantID, int lPriceListID, string sDefaultPriceRuleId)
         {
-            string sCurrency = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopCurrencies", $"ShopID = {lShopID} AND ShopDefaultCurrency = -1", "", PublicEnums.wfEnumDataSources.wfDsWriting);
+            string sCurrency = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopCurrencies", $"ShopID = {lShopID} AND ShopDefaultCurrency = -1", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             int lPriceListType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdPricelists",
-                                                     $"PriceListID={lPriceListID}", 0, PublicEnums.wfEnumDataSources.wfDsWriting);
+                                                     $"PriceListID={lPriceListID}", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             var taxGroup = Tax.glGetTaxGroup(oClientInfo, true, lProductID, (int)PublicEnums.wfEnumCustomerType.wfCtBuyer, "", -1);
             var taxKey = Tax.glGetTaxKey(oClientInfo, taxGroup, "", oClientInfo.oClientProperties.dtBookingDate);
             Recordset oRecPriceListDefinition = ShopConnectorTools.grsGetProductPrices(oClientInfo, lProductID, lVariantID, lPriceListID, false);

@@ -64,7 +64,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
         /// </summary>
         public bool DisableVariant(ClientInfo oClientInfo, int lProductProfileID, string sShopProductID)
         {
-            int lShopID = DataMethods.glGetDBValue(oClientInfo, "ShopID", "tdSCProductProfiles", "ProductProfileID=" + lProductProfileID.ToString(), 0,     PublicEnums.wfEnumDataSources.wfSharedData);
+            int lShopID = DataMethods.glGetDBValue(oClientInfo, "ShopID", "tdSCProductProfiles", "ProductProfileID=" + lProductProfileID.ToString(), 0,     PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             bool variantResult = resource.Delete(oClientInfo, lShopID, sShopProductID);
             if (variantResult)
@@ -97,7 +97,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
 
             ProductEntity oProduct = null;
 
-            int lShopID = DataMethods.glGetDBValue(oClientInfo, "ShopID", "tdSCProductProfiles", "ProductProfileID=" + lProductProfileID.ToString(), 0, PublicEnums.wfEnumDataSources.wfSharedData);
+            int lShopID = DataMethods.glGetDBValue(oClientInfo, "ShopID", "tdSCProductProfiles", "ProductProfileID=" + lProductProfileID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             ShopConnectorConfig oShopConnectorConfig = new ShopConnectorConfig( );
             if (!oShopConnectorConfig.bLoad(oClientInfo, lShopID))
             {
@@ -140,7 +140,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             bool bTransferProductStock = oShopConnectorProductProfile.oMember.get_bProp("ExportProductStocks", false);
             string sProductStockWarehouse = oShopConnectorProductProfile.oMember.get_sProp("ProductStockWarehouseID", "");
             int lProductPriceListID = oShopConnectorProductProfile.oMember.get_lProp("PriceListID", 0);
-            int lPriceType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdPricelists", "PriceListID=" + lProductPriceListID.ToString(), 0,PublicEnums.wfEnumDataSources.wfSharedData);
+            int lPriceType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdPricelists", "PriceListID=" + lProductPriceListID.ToString(), 0,PublicEnums.wfEnumDataSources.wfDataSourceData);
             int lProductStockCalc = oShopConnectorProductProfile.oMember.get_lProp("ProductStockCalc", 0);
             bool bExportProductLangOnly = oShopConnectorProductProfile.oMember.get_bProp("ExportProductLangOnly", false);
             int glNegativeProductStockConfig = oShopConnectorProductProfile.oMember.get_lProp("NegativeProductStockConfig", 0);
@@ -158,13 +158,13 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             else
             {
                 sLanguage = DataMethods.gsGetDBValue(oClientInfo, "LanguageID", "tdSCShopLanguages", "ShopID=" + lShopID.ToString() + " AND ShopDefaultLanguage = -1", "",
-                        PublicEnums.wfEnumDataSources.wfSharedData);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             int iProductStandardAttributeSetID = oShopConnectorConfigProperties.oMember.get_lProp("PruductExportStandardAttributeSetID");
 
             string sProductNumber = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + lProductID.ToString(), "",
-                        PublicEnums.wfEnumDataSources.wfSharedData);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The variant SKU is the product number, a dot and the VariantID, e.g. product "4711"
             // with variant 3 gives "4711.3". Shop lookups and leftover detection depend on this
             // exact format.
@@ -272,7 +272,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 // Whether the product keeps separate prices per variant decides which price rows
                 // are read first.
                 bool bsHasVariantPrices = DataMethods.gbGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID.ToString(), false,
-                        PublicEnums.wfEnumDataSources.wfSharedData);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // Variant-level base price and tier prices are read first.
                 if (bsHasVariantPrices)
                 {
@@ -296,7 +296,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 
                 //preise setzen
                 string currency = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopCurrencies", "ShopID = " + lShopID.ToString() + " AND ShopDefaultCurrency = -1", "",
-                        PublicEnums.wfEnumDataSources.wfSharedData);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // Tax group and tax key are resolved for the client's booking date. The same key
                 // is used for the gross value below.
@@ -395,7 +395,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 // Eigenschaften
                 Recordset oRecSet = DataMethods.grsGetDBRecordset(oClientInfo, "DimensionID", "tdDimensionCombinations ", "VariantID = " + lVariantID.ToString(),
                              "DimensionID", "",
-                             PublicEnums.wfEnumDataSources.wfSharedData);
+                             PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // Each dimension of the variant must map to a shop option id via tdSCDimensions
                 // and tdSCDimensionValues. One unmapped value fails the whole variant.
@@ -408,9 +408,9 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                     try
                     {
                         int glDimensionID = oRecSet.get_Fields("DimensionID").lValue;
-                        string gsShopValueCode = Sys.Data.DataMethods.gsGetDBValue( oClientInfo, "ShopvalueCode", "tdSCDimensions", "ShopID=" + lShopID.ToString() + " and DimensionID=" + glDimensionID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfSharedData);
-                        int glDimensionValueID = DataMethods.glGetDBValue(oClientInfo, "DimensionValueID", "tdDimensionCombinations where VariantID = " + lVariantID.ToString() + " and DimensionID= " + glDimensionID.ToString(), "", 0,PublicEnums.wfEnumDataSources.wfSharedData);
-                        string gsShopVal = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCDimensionValues", "ShopID=" + lShopID.ToString() + " and ShopDimensionID=" + glDimensionID.ToString() + " and DimensionValueID=" + glDimensionValueID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfSharedData);
+                        string gsShopValueCode = Sys.Data.DataMethods.gsGetDBValue( oClientInfo, "ShopvalueCode", "tdSCDimensions", "ShopID=" + lShopID.ToString() + " and DimensionID=" + glDimensionID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        int glDimensionValueID = DataMethods.glGetDBValue(oClientInfo, "DimensionValueID", "tdDimensionCombinations where VariantID = " + lVariantID.ToString() + " and DimensionID= " + glDimensionID.ToString(), "", 0,PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        string gsShopVal = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCDimensionValues", "ShopID=" + lShopID.ToString() + " and ShopDimensionID=" + glDimensionID.ToString() + " and DimensionValueID=" + glDimensionValueID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         // An empty shop value means the dimension value was never mapped to a shop
                         // option.
@@ -525,7 +525,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
         /// </summary>
         public ProductEntity Export(ClientInfo oClientInfo, ProductEntity entity, int lProductProfileID, int lProductID)
         {
-            int lShopID = DataMethods.glGetDBValue(oClientInfo, "ShopID", "tdSCProductProfiles", "ProductProfileID=" + lProductProfileID.ToString(), 0, PublicEnums.wfEnumDataSources.wfSharedData);
+            int lShopID = DataMethods.glGetDBValue(oClientInfo, "ShopID", "tdSCProductProfiles", "ProductProfileID=" + lProductProfileID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             Dictionary<string, string> oFields = dorrador.FrontendApp.ShopConnector.ShopConnectorTools.goGetProductFieldMapping(oClientInfo, lProductID, 0, lProductProfileID);
             bool bIsUpdate = false;
 
@@ -566,7 +566,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             // Shop Class und ShopTypeVersion nachschlagen
 
             int lShopTypeID = DataMethods.glGetDBValue(oClientInfo, "ShopTypeID", "tdSCShopTypeVersions", "ShopTypeVersionID=" + lShopTypeVersionID.ToString(), 0,
-                                    PublicEnums.wfEnumDataSources.wfSharedData);
+                                    PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             bool bUpdateData = oShopConnectorProductProfile.oMember.get_bProp("UpdateExistingProducts", false);
             bool bUpdateBasicFieldsOnly = oShopConnectorProductProfile.oMember.get_bProp("UpdateBasicFieldsOnly", false);
@@ -577,7 +577,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             string mediaFolderId = oShopConnectorProductProfile.oMember.get_sProp("ProductMediaFolderID", "");
             int lProductPriceListID = oShopConnectorProductProfile.oMember.get_lProp("PriceListID", 0);
             int lPriceType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdPricelists", "PriceListID=" + lProductPriceListID.ToString(), 0,
-                                    PublicEnums.wfEnumDataSources.wfSharedData);
+                                    PublicEnums.wfEnumDataSources.wfDataSourceData);
             int lProductStockCalc = oShopConnectorProductProfile.oMember.get_lProp("ProductStockCalc", 0);
             bool bExportProductLangOnly = oShopConnectorProductProfile.oMember.get_bProp("ExportProductLangOnly", false);
             int glNegativeProductStockConfig = oShopConnectorProductProfile.oMember.get_lProp("NegativeProductStockConfig", 0);
@@ -604,7 +604,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             else
             {
                 sLanguage = DataMethods.gsGetDBValue(oClientInfo, "LanguageID", "tdSCShopLanguages", "ShopID=" + lShopID.ToString() + " AND ShopDefaultLanguage = -1", "",
-                        PublicEnums.wfEnumDataSources.wfSharedData);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             string sProductNumber = string.Empty;
@@ -612,7 +612,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             List<string> sErrors = new List<string>();
 
             sProductNumber = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + lProductID.ToString(), "",
-                        PublicEnums.wfEnumDataSources.wfSharedData);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // ShopConnectorProduct laden
             ShopConnectorProduct oShopConnectorProduct = new ShopConnectorProduct();
@@ -670,7 +670,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                         // The value of the attribute column ATTR_<name> is used directly as the
                         // shop product id in the Get below.
                         string sProductNumberFromAttribute = DataMethods.gsGetDBValue(oClientInfo, sAttributeFieldName, "tdAttributeValues", "RecordID=" + lProductID.ToString() + " AND EntityID=2000", "",
-                            PublicEnums.wfEnumDataSources.wfSharedData);
+                            PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         // Testen, ob Artikel vorhanden
                         ProductEntity oDownLoadedProduct = null;
@@ -705,7 +705,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
 
             // At least one non-expired variant makes this a parent. Its own stock is then skipped
             // in the first pass, and the variants are exported after the parent has been saved.
-            if (DataMethods.gbDBExists(oClientInfo, "VariantID", "tdProductVariants", "IsExpired = 0 and ProductID=" + lProductID.ToString(), PublicEnums.wfEnumDataSources.wfSharedData))
+            if (DataMethods.gbDBExists(oClientInfo, "VariantID", "tdProductVariants", "IsExpired = 0 and ProductID=" + lProductID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 bProductSupplierSet = true;
             }
@@ -854,7 +854,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 //preise setzen
 
                 string cCurrency = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopCurrencies", "ShopID = " + lShopID.ToString() + " AND ShopDefaultCurrency = -1", "",
-                        PublicEnums.wfEnumDataSources.wfSharedData);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 int lTaxGroup = dorrador.Sys.Main.Tax.glGetTaxGroup(oClientInfo, true, lProductID, 1, "", -1);
                 int lTaxKeyID = dorrador.Sys.Main.Tax.glGetTaxKey(oClientInfo, lTaxGroup, "", oClientInfo.oClientProperties.dtBookingDate);
@@ -1098,7 +1098,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                         // and deleted after that. The settings built from the current options then
                         // replace them.
                         Recordset oRecSetVariant = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdproductVariants ", "ProductID = " + lProductID.ToString() + " and IsExpired = 0 ", "", "",
-                            PublicEnums.wfEnumDataSources.wfSharedData);
+                            PublicEnums.wfEnumDataSources.wfDataSourceData);
                         while (!oRecSetVariant.EOF)
                         {
                             try
@@ -1287,9 +1287,9 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             // The default shop language selects the base texts. Without it the method throws
             // before any query.
             string sDefaultShopLanguage = DataMethods.gsGetDBValue(oClientInfo, "LanguageID", "tdSCShopLanguages", "ShopID=" + lShopID.ToString()
-                + " AND ShopDefaultLanguage = -1", "", PublicEnums.wfEnumDataSources.wfSharedData);
+                + " AND ShopDefaultLanguage = -1", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             string sDefaultLCID = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopLanguages", "ShopDefaultLanguage = -1 and ShopID=" + lShopID.ToString(),
-                    "", PublicEnums.wfEnumDataSources.wfSharedData);
+                    "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (sDefaultShopLanguage.bIsNullOrEmpty())
             {
                 throw new Exception("Keine Standart-Sprache gesetzt");
@@ -1311,7 +1311,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 // The variant description is appended with a leading space, e.g. "Shirt" and
                 // "Blue" give "Shirt Blue".
                 sVariantDesc = " " + DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "ProductID=" + lProductID.ToString() +
-                    " AND VariantID = " + lVariantID.ToString(), "", PublicEnums.wfEnumDataSources.wfSharedData);
+                    " AND VariantID = " + lVariantID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
           
             Recordset oRs;
@@ -1322,7 +1322,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             {
                 // keine Übersetzungen vorhanden
                 gsWhereClause = DataTools.gsClauseAnd(string.Empty, "wp.ProductID=" + lProductID.ToString());
-                oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "", PublicEnums.wfEnumDataSources.wfSharedData);
+                oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (oRs.EOF)
                     throw new Exception("Fehler beim Lesen der Produktdaten aus der Datenbank.");
 
@@ -1344,7 +1344,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 gsWhereClause = DataTools.gsClauseAnd(string.Empty, "wp.ProductID=" + lProductID.ToString());
                 gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, "pd.Language=" + DataTools.gsStr2Sql(sDefaultShopLanguage));
 
-                oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "", PublicEnums.wfEnumDataSources.wfSharedData);
+                oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (oRs.EOF)
                     throw new Exception("Fehler beim Lesen der Produktdaten aus der Datenbank.");
 
@@ -1353,7 +1353,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 // Sprache:
                 // Sprachkürzel anhand der ShopLanguage bestimmen
                 Recordset oRs2 = DataMethods.grsGetDBRecordset(oClientInfo, "LanguageID,ShopValue", "tdSCShopLanguages", "ShopID = " + lShopID.ToString() + " AND LanguageID <> " + sDefaultShopLanguage.gs2Sql(), "", "",
-                   PublicEnums.wfEnumDataSources.wfSharedData);
+                   PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // Translations keyed by the shop language value, for every shop language except
                 // the default.
                 var dict = new Dictionary<string, TranslationEntity>();
@@ -1364,7 +1364,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                         gsWhereClause = DataTools.gsClauseAnd(string.Empty, "wp.ProductID=" + lProductID.ToString());
                         gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, "pd.Language=" + DataTools.gsStr2Sql(oRs2.get_Item("LanguageID").sValue));
 
-                        Recordset recset = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "", PublicEnums.wfEnumDataSources.wfSharedData);
+                        Recordset recset = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         var t = new TranslationEntity();
 
                         t.Name = recset.get_Item("pdName1").sValue;
@@ -1435,7 +1435,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 dSQLTaxFilter = DataTools.gsClauseAnd(dSQLTaxFilter, "TaxID=" + oRs.get_Item("Taxation").lValue.ToString());
                 // Empty when the taxation has no shop mapping for this shop. Export rejects that
                 // unless the run is language-only.
-                oProduct.TaxId = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopTaxProducts", dSQLTaxFilter, "", PublicEnums.wfEnumDataSources.wfSharedData);
+                oProduct.TaxId = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopTaxProducts", dSQLTaxFilter, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
 
@@ -1599,7 +1599,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             string gsWhereClause = DataTools.gsClauseAnd(string.Empty, " tdProductCatalogProducts.ProductID=" + lProductID.ToString());
             gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, " tdSCCatalogs.ShopID=" + lShopID.ToString());
 
-            Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsCatalogTables, gsWhereClause, "", "",    PublicEnums.wfEnumDataSources.wfSharedData);
+            Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsCatalogTables, gsWhereClause, "", "",    PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The array length comes from RecordCount, and one shop catalog id is filled in per
             // row in read order.
             string[] gasCatalog = new string[oRs.RecordCount];
@@ -1663,7 +1663,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 
 
                 Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "doc.DocumentID",
-                    PublicEnums.wfEnumDataSources.wfSharedData);
+                    PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // If variant has no image get product image
                 if (oRs.EOF && lVariantID == 0)
@@ -1676,7 +1676,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                     gsWhereClause = DataTools.gsClauseAnd(string.Empty, "pd.ReferenceID=" + lProductID.ToString());
                     gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, "(PrivateDocID = 0 or PrivateDocID = -1 or PrivateDocID is null) and pd.IsMainPicture=-1");
 
-                    oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "", PublicEnums.wfEnumDataSources.wfSharedData);
+                    oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
 
                 // null, not an empty list, signals "no pictures".
@@ -1782,7 +1782,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             bool bExportErrors = false;
             string sTreeFilter = "";
 
-            string sCatalogTree = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" + lProductCatalogID.ToString(), "", PublicEnums.wfEnumDataSources.wfSharedData);
+            string sCatalogTree = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" + lProductCatalogID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             
             // With sub catalogs, every tree value from this catalog's tree up to, but not
             // including, the next position is taken, which covers all catalogs below it.
@@ -1815,7 +1815,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             
 
             ShopConnectorProduct oShopConnectorProduct = new ShopConnectorProduct ( );
-            Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, sSplitJoinFields, cSplitJoinTables, sTreeFilter, "", "wsprod.ProductID",    PublicEnums.wfEnumDataSources.wfSharedData);
+            Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, sSplitJoinFields, cSplitJoinTables, sTreeFilter, "", "wsprod.ProductID",    PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oRs.EOF)
             {          
                 
@@ -1955,7 +1955,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, "tdPriceListProducts.Quantity=0");
 
             Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsFields, gsTables, gsWhereClause, "", "Quantity",
-                        PublicEnums.wfEnumDataSources.wfSharedData);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRs.EOF)
             {
                 decimal cPrice = oRs.get_Item("Price").cValue;
@@ -2009,9 +2009,9 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             if (lVariantID == 0)
             {
                 gsSKU = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + lProductID.ToString(), "",
-                        PublicEnums.wfEnumDataSources.wfSharedData);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sShopProductID = DataMethods.gsGetDBValue(oClientInfo, "ShopProductID", "tdSCProducts", "ProductID=" + lProductID.ToString(), "",
-                        PublicEnums.wfEnumDataSources.wfSharedData);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             else
             {
@@ -2019,7 +2019,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 // "12-3".
                 gsSKU = lProductID.ToString() + "-" + lVariantID.ToString();
                 sShopProductID = DataMethods.gsGetDBValue(oClientInfo, "ShopVariantID", "tdSCProducts", "ProductID=" + lProductID.ToString(), "",
-                        PublicEnums.wfEnumDataSources.wfSharedData);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Update SKU: " + gsSKU, null, lShopID, dorrador.Sys.Tools.wfEnumEventLogEntryTypes.Information);
 
@@ -2068,10 +2068,10 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             // Builds the tier prices for the price list. Each row starts a tier at its quantity,
             // and the tier ends one below the next row's quantity.
             string currency = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCShopCurrencies", "ShopID = " + lShopID.ToString() + " AND ShopDefaultCurrency = -1", "",
-                        PublicEnums.wfEnumDataSources.wfSharedData);
+                        PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             int pricetype = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdPricelists", "PriceListID=" + lPriceListID.ToString(), 0,
-                    PublicEnums.wfEnumDataSources.wfSharedData);
+                    PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             int lTaxGroup = dorrador.Sys.Main.Tax.glGetTaxGroup(oClientInfo, true, lProductID, 1, "", -1);
             int lTaxKeyID = dorrador.Sys.Main.Tax.glGetTaxKey(oClientInfo, lTaxGroup, "", oClientInfo.oClientProperties.dtBookingDate);

@@ -40,10 +40,10 @@ namespace dorrador.BusinessTasks.Base
                 }
 
                 //Provider ermitteln
-                sMailFolderType = DataMethods.gsGetDBValue(oClientInfo, "MailFolderType", "tdMailFolders", "MailFolderID=" + lMailFolderID.ToString(), "", wfEnumDataSources.wfReadDB);
+                sMailFolderType = DataMethods.gsGetDBValue(oClientInfo, "MailFolderType", "tdMailFolders", "MailFolderID=" + lMailFolderID.ToString(), "", wfEnumDataSources.wfDataSourceData);
                 rsProvider = DataMethods.grsGetDBRecordsetGlobalCache(oClientInfo, "BusinessTask,BusinessTaskFullName",
                     "tsMailFolderTypes", "MailFolderTypeName=" + DataTools.gsStr2Sql(sMailFolderType),
-                    "", "", wfEnumDataSources.wfReadGlobalCache);
+                    "", "", wfEnumDataSources.wfDataSourceData);
                 if (rsProvider.EOF)
                 {
                     rsProvider.Close();
@@ -80,7 +80,7 @@ namespace dorrador.BusinessTasks.Base
                 }
                 catch (Exception e)
                 {
-                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, e.ToString()), "", wfEnumErrorTypes.wfInternalError, 0);
+                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, e.ToString()), "", wfEnumErrorTypes.wfErrorTypeError, 0);
                     gbAddMailErrorLog(oClientInfo, lMailFolderID, e.ToString());
                     return false;
                 }
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Base
                         sAdmin = "Shop";
 
                     //lese "Owner" des Ordners
-                    rsTask = DataMethods.grsGetDBRecordset(oClientInfo, "Owner,MailFolderName", "tdMailFolders", "MailFolderID=" + lFolderID, "", "", wfEnumDataSources.wfReadDB);
+                    rsTask = DataMethods.grsGetDBRecordset(oClientInfo, "Owner,MailFolderName", "tdMailFolders", "MailFolderID=" + lFolderID, "", "", wfEnumDataSources.wfDataSourceData);
                     if (rsTask.EOF)
                         return false;
                     sOwner = rsTask.get_Item("Owner").sValue;
@@ -124,13 +124,13 @@ namespace dorrador.BusinessTasks.Base
                     //gelesen. Ist hier leer oder existiert der Eintrag nicht wird der "Admin" gesetzt.
                     if (sOwner == "*")
                     {
-                        sOwner = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID='ALL' AND PropertyName='ResponsibleTasksUser'", "", wfEnumDataSources.wfReadDB);
+                        sOwner = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID='ALL' AND PropertyName='ResponsibleTasksUser'", "", wfEnumDataSources.wfDataSourceData);
                         if (string.IsNullOrEmpty(sOwner))
                             sOwner = sAdmin;
                     }
 
                     //letzter offener Eintrag im Log
-                    rsTask = DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 LogID,TaskID", "tdMailFolderErrorLog", "FolderID=" + lFolderID, "", "ErrorStart desc", wfEnumDataSources.wfReadDB);
+                    rsTask = DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 LogID,TaskID", "tdMailFolderErrorLog", "FolderID=" + lFolderID, "", "ErrorStart desc", wfEnumDataSources.wfDataSourceData);
                     if (rsTask.EOF)
                         lLogID = 0;
                     else
@@ -222,14 +222,14 @@ namespace dorrador.BusinessTasks.Base
                 Task oTask = new Task();
 
                 //lese letze offene Error-Info.
-                rs = DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdMailFolderErrorLog", "FolderID=" + lFolderID, "", "ErrorStart desc", wfEnumDataSources.wfReadDB);
+                rs = DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdMailFolderErrorLog", "FolderID=" + lFolderID, "", "ErrorStart desc", wfEnumDataSources.wfDataSourceData);
                 if (!rs.EOF)
                 {
                     //Admin-Einstellung lesen ob Aufgabe gelöscht oder als erledigt markiert werden soll
                     lTaskID = rs.get_Item("TaskID").lValue;
                     if (lTaskID != 0)
                     {
-                        lTaskDone = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID = 'ALL' AND PropertyName='MailTasksDone'", 0, wfEnumDataSources.wfReadDB);
+                        lTaskDone = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "UserID = 'ALL' AND PropertyName='MailTasksDone'", 0, wfEnumDataSources.wfDataSourceData);
                         if (oTask.gbLoad(oClientInfo, lTaskID))
                         {
                             if (lTaskDone == 1)
@@ -351,7 +351,7 @@ namespace dorrador.BusinessTasks.Base
                         string sFolderIDs = String.Empty;
                         Recordset rsFolders = DataMethods.grsGetDBRecordset(oClientInfo, "MailFolderID, MailFolderName", "tdMailFolders",
                             "Owner=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) + " OR Owner='*'",
-                            "", "MailFolderName", wfEnumDataSources.wfReadDB);
+                            "", "MailFolderName", wfEnumDataSources.wfDataSourceData);
                         while (!rsFolders.EOF)
                         {
                             sFolderIDs = sFolderIDs + rsFolders.get_Fields("MailFolderID").sValue + ",";
@@ -516,7 +516,7 @@ namespace dorrador.BusinessTasks.Base
 
                     //Datensätze ermitteln 
                     rsMails = DataMethods.grsGetDBRecordset(oClientInfo, "MailID", "tdMailInfos", sbSearch.ToString(), "",
-                    "MailID Desc", wfEnumDataSources.wfReadDB);
+                    "MailID Desc", wfEnumDataSources.wfDataSourceData);
 
                     oParams = new QueryParams("Owner", oClientInfo.oClientProperties.sCurrentUser);
                     sSql = "INSERT tsTempMailSearchResults(UserInitials,MailID) VALUES(@Owner,@MailID)";

@@ -1,0 +1,278 @@
+// Stand-in for Microsoft SQL Server's client, System.Data.SqlClient: an ADO.NET connection,
+// command, transaction and data reader that hand each T-SQL statement, rewritten by TSql, on to
+// PostgreSQL through Npgsql. A connection string whose Data Source starts with "pgsql:" (e.g.
+// "Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=u;Password=p") selects it.
+// Parameters are SqlClient's own SqlParameter objects, mapped by their type at execution.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Data;
+using System.Data.Common;
+using System.Globalization;
+using System.Linq;
+using Npgsql;
+using NpgsqlTypes;
+
+namespace SqlServer
+{
+    public class StandInConnection : DbConnection
+    {
+        const string Prefix = "pgsql:";
+        internal readonly NpgsqlConnection Inner;
+        string msConnectionString;
+
+        /// <summary>True when the connection string names a PostgreSQL server ("Data Source=pgsql:host").</summary>
+        public static bool Handles(string sConnection)
+        {
+            var b = new DbConnectionStringBuilder { ConnectionString = sConnection };
+            return b.TryGetValue("Data Source", out object v) && Convert.ToString(v).StartsWith(Prefix, StringComparison.OrdinalIgnoreCase);
+        }
+
+        public StandInConnection(string sConnection)
+        {
+            msConnectionString = sConnection;
+            var b = new DbConnectionStringBuilder { ConnectionString = sConnection };
+            var n = new NpgsqlConnectionStringBuilder { PersistSecurityInfo = true, Enlist = false };
+            foreach (string k in b.Keys)
+            {
+                string v = Convert.ToString(b[k]);
+                switch (k.Replace(" ", "").ToLowerInvariant())
+                {
+                    case "datasource": case "server":
+                        var hp = v.Substring(v.IndexOf(':') + 1).Split(',');
+                        n.Host = hp[0];
+                        if (hp.Length > 1) n.Port = int.Parse(hp[1]);
+                        break;
+                    case "initialcatalog": case "database": n.Database = v; break;
+                    case "userid": case "uid": n.Username = v; break;
+                    case "password": case "pwd": n.Password = v; break;
+                    case "maxpoolsize": n.MaxPoolSize = int.Parse(v); break;
+                    case "pooling": n.Pooling = v.ToLowerInvariant() != "no" && v.ToLowerInvariant() != "false"; break;
+                    case "connecttimeout": case "connectiontimeout": n.Timeout = int.Parse(v); break;
+                }
+            }
+            Inner = new NpgsqlConnection(n.ConnectionString);
+        }
+
+        public StandInCommand CreateCommand(string sCmd) => new StandInCommand { CommandText = sCmd, Connection = this };
+        protected override DbCommand CreateDbCommand() => new StandInCommand { Connection = this };
+        protected override DbTransaction BeginDbTransaction(IsolationLevel l) => new StandInTransaction(this, Inner.BeginTransaction(l == IsolationLevel.Unspecified ? IsolationLevel.ReadCommitted : l));
+        public override string ConnectionString { get => msConnectionString; set => throw new NotSupportedException(); }
+        public override string Database => Inner.Database;
+        public override string DataSource => Inner.Host;
+        public override string ServerVersion => Inner.ServerVersion;
+        public override ConnectionState State => Inner.State;
+        public override void ChangeDatabase(string databaseName) => Inner.ChangeDatabase(databaseName);
+        public override void Open() => Inner.Open();
+        public override void Close() => Inner.Close();
+        protected override void Dispose(bool disposing) { if (disposing) Inner.Dispose(); base.Dispose(disposing); }
+    }
+
+    public class StandInTransaction : DbTransaction
+    {
+        readonly StandInConnection moConn;
+        internal readonly NpgsqlTransaction Inner;
+        internal StandInTransaction(StandInConnection c, NpgsqlTransaction t) { moConn = c; Inner = t; }
+        protected override DbConnection DbConnection => moConn;
+        public override IsolationLevel IsolationLevel => Inner.IsolationLevel;
+        public override void Commit() => Inner.Commit();
+        public override void Rollback() => Inner.Rollback();
+        protected override void Dispose(bool disposing) { if (disposing) Inner.Dispose(); base.Dispose(disposing); }
+    }
+
+    public class StandInCommand : DbCommand
+    {
+        readonly ParamList moParams = new ParamList();
+        public override string CommandText { get; set; }
+        public override int CommandTimeout { get; set; } = 30;
+        public override CommandType CommandType { get; set; } = CommandType.Text;
+        public override bool DesignTimeVisible { get; set; }
+        public override UpdateRowSource UpdatedRowSource { get; set; }
+        protected override DbConnection DbConnection { get; set; }
+        protected override DbTransaction DbTransaction { get; set; }
+        protected override DbParameterCollection DbParameterCollection => moParams;
+        protected override DbParameter CreateDbParameter() => new System.Data.SqlClient.SqlParameter();
+        public override void Cancel() { }
+        public override void Prepare() { }
+
+        public override int ExecuteNonQuery()
+        {
+            if (CommandType == CommandType.StoredProcedure) { using (var r = ExecuteReader()) mSetOutputs(r); return -1; }
+            return mRun(c => c.ExecuteNonQuery(), true);
+        }
+
+        public override object ExecuteScalar()
+        {
+            if (CommandType != CommandType.StoredProcedure) return mRun(c => c.ExecuteScalar(), true);
+            using (var r = ExecuteReader()) return mSetOutputs(r);
+        }
+
+        protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior)
+        {
+            var names = new Dictionary<string, string>();
+            return mRun(c => new StandInReader(c.ExecuteReader(behavior), names), false, names);
+        }
+
+        // The first row of a procedure's result gives its output parameters, column by name.
+        object mSetOutputs(DbDataReader r)
+        {
+            if (!r.Read()) return null;
+            foreach (DbParameter p in moParams)
+                if (p.Direction == ParameterDirection.Output || p.Direction == ParameterDirection.InputOutput)
+                    for (int i = 0; i < r.FieldCount; i++)
+                        if (string.Equals(r.GetName(i), p.ParameterName.TrimStart('@'), StringComparison.OrdinalIgnoreCase)) p.Value = r.GetValue(i);
+            return r.FieldCount > 0 ? r.GetValue(0) : null;
+        }
+
+        // Runs the statement; inside a transaction a savepoint keeps a failed statement from
+        // aborting the whole transaction, which SQL Server leaves open after most errors.
+        T mRun<T>(Func<NpgsqlCommand, T> run, bool release, Dictionary<string, string> names = null)
+        {
+            var conn = (StandInConnection)Connection;
+            var tx = (Transaction as StandInTransaction)?.Inner;
+            string sql = mBuildSql(names ?? new Dictionary<string, string>());
+            using (var c = new NpgsqlCommand(sql, conn.Inner, tx) { CommandTimeout = CommandTimeout })
+            {
+                foreach (DbParameter p in moParams)
+                    if (p.Direction == ParameterDirection.Input || p.Direction == ParameterDirection.InputOutput) c.Parameters.Add(mToNpgsql(p));
+                tx?.Save("tsql");
+                try
+                {
+                    T result = run(c);
+                    if (release) tx?.Release("tsql");
+                    return result;
+                }
+                catch (PostgresException e)
+                {
+                    tx?.Rollback("tsql");
+                    if (e.SqlState == "23505")   // reported in SqlClient's words, which the callers look for
+                        throw new StandInException("Violation of " + (e.ConstraintName?.EndsWith("_pkey") == true ? "PRIMARY KEY" : "UNIQUE KEY") + " constraint '" + e.ConstraintName + "'. " + e.MessageText, e);
+                    throw;
+                }
+            }
+        }
+
+        string mBuildSql(Dictionary<string, string> names)
+        {
+            if (CommandType != CommandType.StoredProcedure) return TSql.Rewrite(CommandText, names);
+            var args = moParams.Cast<DbParameter>().Where(p => p.Direction == ParameterDirection.Input || p.Direction == ParameterDirection.InputOutput)
+                .Select(p => p.ParameterName.TrimStart('@') + " => @" + p.ParameterName.TrimStart('@'));
+            return "SELECT * FROM " + TSql.Rewrite(CommandText, names) + "(" + string.Join(", ", args) + ")";
+        }
+
+        // SqlClient's parameter types as PostgreSQL's; SQL Server's bit is a smallint here.
+        static NpgsqlParameter mToNpgsql(DbParameter p)
+        {
+            object v = p.Value ?? DBNull.Value;
+            NpgsqlDbType t;
+            Type clr;
+            switch (p.DbType)
+            {
+                case DbType.Boolean: case DbType.Byte: case DbType.SByte: case DbType.Int16: case DbType.Int32: case DbType.UInt16: t = NpgsqlDbType.Integer; clr = typeof(int); break;
+                case DbType.Int64: case DbType.UInt32: case DbType.UInt64: t = NpgsqlDbType.Bigint; clr = typeof(long); break;
+                case DbType.Decimal: case DbType.Currency: case DbType.VarNumeric: t = NpgsqlDbType.Numeric; clr = typeof(decimal); break;
+                case DbType.Double: case DbType.Single: t = NpgsqlDbType.Double; clr = typeof(double); break;
+                case DbType.Date: case DbType.DateTime: case DbType.DateTime2: case DbType.DateTimeOffset: t = NpgsqlDbType.Timestamp; clr = typeof(DateTime); break;
+                case DbType.Binary: t = NpgsqlDbType.Bytea; clr = typeof(byte[]); break;
+                case DbType.Time: t = NpgsqlDbType.Time; clr = typeof(TimeSpan); break;
+                default: t = NpgsqlDbType.Text; clr = typeof(string); break;
+            }
+            if (!(v is DBNull) && v.GetType() != clr)
+                v = v is DateTimeOffset o ? o.DateTime : clr == typeof(byte[]) || clr == typeof(TimeSpan) ? v : Convert.ChangeType(v, clr, CultureInfo.InvariantCulture);
+            return new NpgsqlParameter(p.ParameterName.TrimStart('@'), t) { Value = v };
+        }
+    }
+
+    public class StandInException : DbException
+    {
+        public StandInException(string message, Exception inner) : base(message, inner) { }
+    }
+
+    // The command's parameters: SqlParameter (or any DbParameter) objects, found by name with or without "@".
+    class ParamList : DbParameterCollection
+    {
+        readonly List<DbParameter> moList = new List<DbParameter>();
+        public override int Count => moList.Count;
+        public override object SyncRoot => moList;
+        public override int Add(object value) { moList.Add((DbParameter)value); return moList.Count - 1; }
+        public override void AddRange(Array values) { foreach (var v in values) Add(v); }
+        public override void Clear() => moList.Clear();
+        public override bool Contains(object value) => moList.Contains((DbParameter)value);
+        public override bool Contains(string value) => IndexOf(value) >= 0;
+        public override void CopyTo(Array array, int index) => ((ICollection)moList).CopyTo(array, index);
+        public override IEnumerator GetEnumerator() => moList.GetEnumerator();
+        public override int IndexOf(object value) => moList.IndexOf((DbParameter)value);
+        public override int IndexOf(string name) => moList.FindIndex(p => string.Equals(p.ParameterName.TrimStart('@'), name.TrimStart('@'), StringComparison.OrdinalIgnoreCase));
+        public override void Insert(int index, object value) => moList.Insert(index, (DbParameter)value);
+        public override void Remove(object value) => moList.Remove((DbParameter)value);
+        public override void RemoveAt(int index) => moList.RemoveAt(index);
+        public override void RemoveAt(string name) => moList.RemoveAt(IndexOf(name));
+        protected override DbParameter GetParameter(int index) => moList[index];
+        protected override DbParameter GetParameter(string name) => IndexOf(name) >= 0 ? moList[IndexOf(name)] : throw new IndexOutOfRangeException(name);
+        protected override void SetParameter(int index, DbParameter value) => moList[index] = value;
+        protected override void SetParameter(string name, DbParameter value) => moList[IndexOf(name)] = value;
+    }
+
+    // Npgsql's reader, giving the columns the spelling their names have in the statement text
+    // (PostgreSQL hands them back in lower case) and a schema table without empty flags.
+    public class StandInReader : DbDataReader
+    {
+        readonly NpgsqlDataReader moInner;
+        readonly Dictionary<string, string> moNames;
+        internal StandInReader(NpgsqlDataReader r, Dictionary<string, string> names) { moInner = r; moNames = names; }
+
+        public override string GetName(int i) => moNames.TryGetValue(moInner.GetName(i), out var s) ? s : moInner.GetName(i);
+        public override int GetOrdinal(string name)
+        {
+            for (int i = 0; i < FieldCount; i++) if (string.Equals(moInner.GetName(i), name, StringComparison.OrdinalIgnoreCase)) return i;
+            throw new IndexOutOfRangeException(name);
+        }
+
+        public override DataTable GetSchemaTable()
+        {
+            var t = moInner.GetSchemaTable();
+            if (t == null) return null;
+            foreach (DataRow row in t.Rows)
+            {
+                row["ColumnName"] = GetName(Convert.ToInt32(row["ColumnOrdinal"]));
+                foreach (string c in new[] { "AllowDBNull", "IsReadOnly", "IsAutoIncrement", "IsLong", "IsKey", "IsUnique" })
+                    if (t.Columns.Contains(c) && row[c] is DBNull) row[c] = c == "AllowDBNull";
+                if (row["ColumnSize"] is DBNull) row["ColumnSize"] = -1;
+            }
+            return t;
+        }
+
+        public override object this[int i] => GetValue(i);
+        public override object this[string name] => GetValue(GetOrdinal(name));
+        public override int Depth => moInner.Depth;
+        public override int FieldCount => moInner.FieldCount;
+        public override bool HasRows => moInner.HasRows;
+        public override bool IsClosed => moInner.IsClosed;
+        public override int RecordsAffected => moInner.RecordsAffected;
+        public override bool Read() => moInner.Read();
+        public override bool NextResult() => moInner.NextResult();
+        public override void Close() => moInner.Close();
+        public override object GetValue(int i) => moInner.GetValue(i);
+        public override int GetValues(object[] values) => moInner.GetValues(values);
+        public override bool IsDBNull(int i) => moInner.IsDBNull(i);
+        public override Type GetFieldType(int i) => moInner.GetFieldType(i);
+        public override string GetDataTypeName(int i) => moInner.GetDataTypeName(i);
+        public override IEnumerator GetEnumerator() => new DbEnumerator(this);
+        // Typed getters convert, as the column types differ a little from SQL Server's.
+        public override bool GetBoolean(int i) => Convert.ToBoolean(GetValue(i));
+        public override byte GetByte(int i) => Convert.ToByte(GetValue(i));
+        public override char GetChar(int i) => Convert.ToChar(GetValue(i));
+        public override DateTime GetDateTime(int i) => Convert.ToDateTime(GetValue(i));
+        public override decimal GetDecimal(int i) => Convert.ToDecimal(GetValue(i));
+        public override double GetDouble(int i) => Convert.ToDouble(GetValue(i));
+        public override float GetFloat(int i) => Convert.ToSingle(GetValue(i));
+        public override Guid GetGuid(int i) => moInner.GetGuid(i);
+        public override short GetInt16(int i) => Convert.ToInt16(GetValue(i));
+        public override int GetInt32(int i) => Convert.ToInt32(GetValue(i));
+        public override long GetInt64(int i) => Convert.ToInt64(GetValue(i));
+        public override string GetString(int i) => Convert.ToString(GetValue(i), CultureInfo.InvariantCulture);
+        public override long GetBytes(int i, long o, byte[] b, int bo, int l) => moInner.GetBytes(i, o, b, bo, l);
+        public override long GetChars(int i, long o, char[] b, int bo, int l) => moInner.GetChars(i, o, b, bo, l);
+        protected override void Dispose(bool disposing) { if (disposing) moInner.Dispose(); }
+    }
+}

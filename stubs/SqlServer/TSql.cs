@@ -1,0 +1,238 @@
+// Rewrites the T-SQL of the program's statements into PostgreSQL: a small tokenizer builds a tree
+// of parenthesised groups, and each statement is written out again with the T-SQL forms turned
+// into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
+// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, @@IDENTITY, N'...').
+// Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
+// becomes "name" to match.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Text;
+
+namespace SqlServer
+{
+    public static class TSql
+    {
+        class N { public char K; public string S; public List<N> Kids; }   // K: s string, n number, w word, q [name], o operator, g (group)
+
+        static readonly HashSet<string> Hints = new HashSet<string>(StringComparer.OrdinalIgnoreCase)
+        { "NOLOCK", "READUNCOMMITTED", "ROWLOCK", "UPDLOCK", "HOLDLOCK", "TABLOCK", "TABLOCKX", "READPAST", "XLOCK", "PAGLOCK", "NOWAIT" };
+
+        static readonly Dictionary<string, string> Types = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase)
+        {
+            { "nvarchar", "varchar" }, { "varchar", "varchar" }, { "nchar", "char" }, { "char", "char" }, { "ntext", "text" }, { "text", "text" },
+            { "datetime", "timestamp" }, { "smalldatetime", "timestamp" }, { "datetime2", "timestamp" }, { "date", "date" }, { "time", "time" },
+            { "bit", "smallint" }, { "tinyint", "smallint" }, { "smallint", "smallint" }, { "int", "integer" }, { "integer", "integer" }, { "bigint", "bigint" },
+            { "money", "numeric(19,4)" }, { "smallmoney", "numeric(19,4)" }, { "decimal", "numeric" }, { "numeric", "numeric" }, { "float", "double precision" },
+            { "real", "real" }, { "uniqueidentifier", "uuid" }, { "image", "bytea" }, { "varbinary", "bytea" }, { "binary", "bytea" }
+        };
+
+        // CONVERT styles of dates as PostgreSQL to_char/to_timestamp patterns.
+        static readonly Dictionary<int, string> Styles = new Dictionary<int, string>
+        {
+            { 1, "MM/DD/YY" }, { 101, "MM/DD/YYYY" }, { 2, "YY.MM.DD" }, { 102, "YYYY.MM.DD" }, { 3, "DD/MM/YY" }, { 103, "DD/MM/YYYY" },
+            { 4, "DD.MM.YY" }, { 104, "DD.MM.YYYY" }, { 5, "DD-MM-YY" }, { 105, "DD-MM-YYYY" }, { 8, "HH24:MI:SS" }, { 108, "HH24:MI:SS" },
+            { 12, "YYMMDD" }, { 112, "YYYYMMDD" }, { 20, "YYYY-MM-DD HH24:MI:SS" }, { 120, "YYYY-MM-DD HH24:MI:SS" },
+            { 21, "YYYY-MM-DD HH24:MI:SS.MS" }, { 121, "YYYY-MM-DD HH24:MI:SS.MS" }, { 126, "YYYY-MM-DD\"T\"HH24:MI:SS.MS" }
+        };
+
+        // Date parts: name or abbreviation -> PostgreSQL field.
+        static readonly Dictionary<string, string> Parts = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase)
+        {
+            { "year", "year" }, { "yy", "year" }, { "yyyy", "year" }, { "quarter", "quarter" }, { "qq", "quarter" }, { "q", "quarter" },
+            { "month", "month" }, { "mm", "month" }, { "m", "month" }, { "dayofyear", "doy" }, { "dy", "doy" }, { "y", "doy" },
+            { "day", "day" }, { "dd", "day" }, { "d", "day" }, { "week", "week" }, { "wk", "week" }, { "ww", "week" },
+            { "weekday", "dow" }, { "dw", "dow" }, { "hour", "hour" }, { "hh", "hour" }, { "minute", "minute" }, { "mi", "minute" },
+            { "n", "minute" }, { "second", "second" }, { "ss", "second" }, { "s", "second" }, { "millisecond", "millisecond" }, { "ms", "millisecond" }
+        };
+
+        /// <summary>The statement in PostgreSQL; names receives each name of the text by its lower-case form.</summary>
+        public static string Rewrite(string sql, Dictionary<string, string> names)
+        {
+            int p = 0;
+            var nodes = Parse(sql, ref p, false);
+            Collect(nodes, names);
+            return R(nodes);
+        }
+
+        static List<N> Parse(string s, ref int p, bool nested)
+        {
+            var list = new List<N>();
+            while (p < s.Length)
+            {
+                char c = s[p];
+                int st = p;
+                if (char.IsWhiteSpace(c)) { p++; continue; }
+                if (c == '-' && At(s, p + 1, '-')) { while (p < s.Length && s[p] != '\n') p++; continue; }
+                if (c == '/' && At(s, p + 1, '*')) { int e = s.IndexOf("*/", p + 2, StringComparison.Ordinal); p = e < 0 ? s.Length : e + 2; continue; }
+                if (c == ')' && nested) { p++; return list; }
+                if (c == '(') { p++; list.Add(new N { K = 'g', Kids = Parse(s, ref p, true) }); continue; }
+                if ((c == 'N' || c == 'n') && At(s, p + 1, '\'')) { p++; st++; c = '\''; }
+                if (c == '\'')
+                {
+                    for (p++; p < s.Length; p++) if (s[p] == '\'') { if (At(s, p + 1, '\'')) p++; else break; }
+                    p++;
+                    list.Add(new N { K = 's', S = s.Substring(st, Math.Min(p, s.Length) - st) });
+                }
+                else if (c == '[' || c == '"')
+                {
+                    int e = s.IndexOf(c == '[' ? ']' : '"', p + 1);
+                    if (e < 0) e = s.Length;
+                    list.Add(new N { K = 'q', S = s.Substring(p + 1, e - p - 1) });
+                    p = e + 1;
+                }
+                else if (char.IsDigit(c) || c == '.' && p + 1 < s.Length && char.IsDigit(s[p + 1]))
+                {
+                    while (p < s.Length)
+                        if (char.IsDigit(s[p]) || s[p] == '.') p++;
+                        else if ((s[p] == 'e' || s[p] == 'E') && p + 1 < s.Length && (char.IsDigit(s[p + 1]) || s[p + 1] == '-' || s[p + 1] == '+')) p += 2;
+                        else break;
+                    list.Add(new N { K = 'n', S = s.Substring(st, p - st) });
+                }
+                else if (char.IsLetter(c) || c == '_' || c == '@' || c == '#')
+                {
+                    while (p < s.Length && (char.IsLetterOrDigit(s[p]) || s[p] == '_' || s[p] == '@' || s[p] == '#' || s[p] == '$')) p++;
+                    list.Add(new N { K = 'w', S = s.Substring(st, p - st) });
+                }
+                else
+                {
+                    p += p + 1 < s.Length && "<>!=|:".IndexOf(c) >= 0 && "<>=|:".IndexOf(s[p + 1]) >= 0 ? 2 : 1;
+                    list.Add(new N { K = 'o', S = s.Substring(st, p - st) });
+                }
+            }
+            return list;
+        }
+
+        static bool At(string s, int p, char c) => p < s.Length && s[p] == c;
+
+        static void Collect(List<N> nodes, Dictionary<string, string> names)
+        {
+            foreach (var n in nodes)
+                if (n.K == 'g') Collect(n.Kids, names);
+                else if ((n.K == 'w' || n.K == 'q') && !names.ContainsKey(n.S.ToLowerInvariant())) names[n.S.ToLowerInvariant()] = n.S;
+        }
+
+        static bool IsHints(N n) => n.K == 'g' && n.Kids.Count > 0 && n.Kids.All(k => k.K == 'w' && Hints.Contains(k.S) || k.S == ",");
+
+        static bool Is(N n, string word) => n != null && (n.K == 'w' || n.K == 'q') && string.Equals(n.S, word, StringComparison.OrdinalIgnoreCase);
+
+        // One level of the tree written out as PostgreSQL.
+        static string R(List<N> L)
+        {
+            var sb = new StringBuilder();
+            string limit = null;
+            for (int i = 0; i < L.Count; i++)
+            {
+                N n = L[i], nx = i + 1 < L.Count ? L[i + 1] : null;
+                if (IsHints(n)) continue;                                                    // t (NOLOCK)
+                if ((Is(n, "WITH") && IsHints(nx)) || (Is(n, "OPTION") && nx?.K == 'g') || (Is(n, "dbo") && nx?.S == ".")) { i++; continue; }
+                if (Is(n, "TOP") && nx != null)                                              // TOP n -> LIMIT n at the end
+                {
+                    limit = nx.K == 'g' ? R(nx.Kids) : nx.S;
+                    i += Is(i + 2 < L.Count ? L[i + 2] : null, "PERCENT") ? 2 : 1;
+                    continue;
+                }
+                if (n.S == ";" && limit != null) { Add(sb, "LIMIT " + limit); limit = null; }
+                if (n.K == 'w' && nx?.K == 'g') { Add(sb, Call(n.S, nx.Kids)); i++; continue; }
+                switch (n.K)
+                {
+                    case 'q': Add(sb, "\"" + n.S.ToLowerInvariant() + "\""); break;
+                    case 'g': Add(sb, "(" + R(n.Kids) + ")"); break;
+                    case 'o': Add(sb, n.S == "+" && (L[Math.Max(i - 1, 0)].K == 's' || nx?.K == 's') ? "||" : n.S); break;
+                    case 'w':
+                        string u = n.S.ToUpperInvariant();
+                        Add(sb, u == "@@IDENTITY" ? "LASTVAL()" : u == "CURRENT_TIMESTAMP" ? "LOCALTIMESTAMP" : u == "LIKE" ? "ILIKE" : n.S);
+                        break;
+                    default: Add(sb, n.S); break;
+                }
+            }
+            if (limit != null) Add(sb, "LIMIT " + limit);
+            return sb.ToString();
+        }
+
+        static void Add(StringBuilder sb, string t)
+        {
+            if (sb.Length > 0 && "(.".IndexOf(sb[sb.Length - 1]) < 0 && "),.".IndexOf(t[0]) < 0) sb.Append(' ');
+            sb.Append(t);
+        }
+
+        static List<List<N>> Args(List<N> kids)
+        {
+            var args = new List<List<N>> { new List<N>() };
+            foreach (var k in kids) if (k.S == ",") args.Add(new List<N>()); else args[args.Count - 1].Add(k);
+            return args;
+        }
+
+        // A function call name(kids).
+        static string Call(string name, List<N> kids)
+        {
+            var a = Args(kids);
+            string A(int i) => i < a.Count ? R(a[i]) : "NULL";
+            switch (name.ToUpperInvariant())
+            {
+                case "ISNULL": return "COALESCE(" + R(kids) + ")";
+                case "LEN": return "LENGTH(RTRIM(" + R(kids) + "))";
+                case "DATALENGTH": return "OCTET_LENGTH(" + R(kids) + ")";
+                case "GETDATE": case "SYSDATETIME": return "LOCALTIMESTAMP";
+                case "GETUTCDATE": return "(NOW() AT TIME ZONE 'UTC')";
+                case "SCOPE_IDENTITY": return "LASTVAL()";
+                case "NEWID": return "GEN_RANDOM_UUID()";
+                case "SPACE": return "REPEAT(' ', " + R(kids) + ")";
+                case "CHARINDEX": return "STRPOS(" + A(1) + ", " + A(0) + ")";
+                case "COUNT": return "CAST(COUNT(" + R(kids) + ") AS integer)";       // T-SQL's COUNT is an int
+                case "CAST":
+                    int asAt = kids.FindLastIndex(k => Is(k, "AS"));
+                    return asAt < 0 ? "CAST(" + R(kids) + ")" : "CAST(" + R(kids.GetRange(0, asAt)) + " AS " + Type(kids.Skip(asAt + 1).ToList()) + ")";
+                case "CONVERT":
+                    string type = Type(a[0]);
+                    if (a.Count < 3 || !int.TryParse(A(2), out int style) || !Styles.TryGetValue(style, out var fmt)) return "CAST(" + A(1) + " AS " + type + ")";
+                    return type.Contains("char") || type == "text" ? "TO_CHAR(" + A(1) + ", '" + fmt + "')" : "CAST(TO_TIMESTAMP(" + A(1) + ", '" + fmt + "') AS " + type + ")";
+                case "DATEADD":
+                    string part = Part(a[0]);
+                    return "(" + Date(a[2]) + " + (" + A(1) + ") * INTERVAL '" + (part == "quarter" ? "3 month" : part == "doy" || part == "dow" ? "1 day" : "1 " + part) + "')";
+                case "DATEDIFF": return Diff(Part(a[0]), Date(a[1]), Date(a[2]));
+                case "DATEPART":
+                    string f = Part(a[0]);
+                    return "CAST(FLOOR(EXTRACT(" + f + " FROM " + Date(a[1]) + "))" + (f == "dow" ? " + 1" : "") + " AS integer)";
+                case "YEAR": case "MONTH": case "DAY": return "CAST(EXTRACT(" + name + " FROM " + Date(kids) + ") AS integer)";
+                default: return name + "(" + R(kids) + ")";
+            }
+        }
+
+        // A T-SQL type name (with its length) as a PostgreSQL type.
+        static string Type(List<N> t)
+        {
+            if (t.Count == 0 || !Types.TryGetValue(t[0].S, out var pg)) return R(t);
+            bool len = t.Count > 1 && t[1].K == 'g' && !pg.Contains("(") && pg != "bytea" && pg != "text";
+            if (len && Is(t[1].Kids.FirstOrDefault(), "max")) return "text";
+            return pg + (len ? "(" + R(t[1].Kids) + ")" : "");
+        }
+
+        static string Part(List<N> p) => p.Count == 1 && Parts.TryGetValue(p[0].S.Trim('\''), out var f) ? f : throw new NotSupportedException("date part " + R(p));
+
+        // A date argument; a number (or a DATEDIFF) counts days from 1900-01-01 as in T-SQL.
+        static string Date(List<N> d)
+        {
+            if (d.Count == 1 && d[0].K == 'n' || d.Count == 2 && Is(d[0], "DATEDIFF"))
+                return "(TIMESTAMP '1900-01-01' + (" + R(d) + ") * INTERVAL '1 day')";
+            return "CAST(" + R(d) + " AS timestamp)";
+        }
+
+        // DATEDIFF counts the part boundaries crossed between a and b.
+        static string Diff(string part, string a, string b)
+        {
+            string U(string x) => part == "year" ? "EXTRACT(YEAR FROM " + x + ")"
+                : part == "quarter" ? "(EXTRACT(YEAR FROM " + x + ") * 4 + EXTRACT(QUARTER FROM " + x + "))"
+                : "(EXTRACT(YEAR FROM " + x + ") * 12 + EXTRACT(MONTH FROM " + x + "))";
+            switch (part)
+            {
+                case "year": case "quarter": case "month": return "CAST(" + U(b) + " - " + U(a) + " AS integer)";
+                case "week": return "((CAST(" + b + " AS date) - CAST(" + a + " AS date)) / 7)";
+                case "hour": case "minute": case "second": case "millisecond":
+                    string secs = part == "hour" ? "3600" : part == "minute" ? "60" : part == "second" ? "1" : "0.001";
+                    return "CAST(FLOOR(EXTRACT(EPOCH FROM DATE_TRUNC('" + part + "', " + b + ") - DATE_TRUNC('" + part + "', " + a + ")) / " + secs + ") AS integer)";
+                default: return "(CAST(" + b + " AS date) - CAST(" + a + " AS date))";
+            }
+        }
+    }
+}

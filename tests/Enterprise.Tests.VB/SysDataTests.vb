@@ -1,0 +1,35 @@
+Imports System.Data
+Imports Xunit
+Imports dorrador.Sys.Data
+
+' 004 dorrador.Sys.Data: the jobs that need no database.
+Public Class SysDataTests
+
+    <Fact>
+    Public Sub SqlTextIsQuotedAndClausesJoined()
+        Assert.Equal("'O''Neil'", "O'Neil".gs2Sql())
+        Assert.Equal("NULL", "".gs2Sql())
+        Assert.Equal("'ab'", "abc".gs2Sql(2))
+        Dim sClause As String = "".gsClauseAnd("A=1").gsClauseAnd("B=" & "x".gs2Sql())
+        Assert.Equal("A=1 AND B='x'", sClause)
+        Assert.Equal("(A=1) OR (C=2)", "A=1".gsClauseOr("C=2"))
+        Assert.Equal("A=1", DataTools.gsClauseAnd("A=1", "D=4", False))
+    End Sub
+
+    <Fact>
+    Public Sub QueryParamsKeepOneEntryPerNameAndSendEmptyAsNull()
+        Dim oParams As New QueryParams
+        oParams.AddParamString("Name", "Meier")
+        oParams.AddParamInt("ID", 7)
+        oParams.AddParamString("Name", "")
+
+        Assert.Equal(2, oParams.oParams().Count)
+        Dim oName As QueryParam = oParams.oParams()("Name")
+        Assert.Equal(SqlDbType.NVarChar, oName.lDBType)
+        Assert.Equal(DBNull.Value, oName.oValue)
+        Dim oID As QueryParam = oParams.oParams()(1)
+        Assert.Equal("ID", oID.sName)
+        Assert.Equal(7, oID.oValue)
+    End Sub
+
+End Class
