@@ -91,15 +91,29 @@ Public Class Recordset
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(ByVal sName As String) As Field
+        Public ReadOnly Property Item(ByVal sName As String) As Field
             Get
                 Item = Fields(sName)
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(ByVal lIndex As Integer) As Field
+        Public ReadOnly Property Item(ByVal lIndex As Integer) As Field
             Get
                 Item = Fields(lIndex)
+            End Get
+        End Property
+
+        ' The default member: rs("Name") in VB, rs["Name"] in C#, where Item and Fields are called as
+        ' get_Item / get_Fields and so can be neither.
+        Default Public ReadOnly Property Column(ByVal sName As String) As Field
+            Get
+                Column = Fields(sName)
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Column(ByVal lIndex As Integer) As Field
+            Get
+                Column = Fields(lIndex)
             End Get
         End Property
 

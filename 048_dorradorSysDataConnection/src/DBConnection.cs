@@ -21,7 +21,7 @@ public class DBConnection
     public static int GetDBVersion(string sConn)
     {
 		string wert="";
-        SqlConnection skv = new SqlConnection(sConn);
+        System.Data.IDbConnection skv = SqlServer.StandInConnection.Handles(sConn) ? new SqlServer.StandInConnection(sConn) : (System.Data.IDbConnection)new SqlConnection(sConn);
 		bool offen = false;
 		int lVersion = 0;
 		bool bUseCache = false;
@@ -46,7 +46,7 @@ public class DBConnection
 			offen = true;
 			
 			String sSQL="select name from syscolumns where id = OBJECT_ID('tdGeneralProperties') and name='PropertyName'";
-			SqlCommand skdo0 = new SqlCommand(sSQL, skv);
+			System.Data.IDbCommand skdo0 = skv.CreateCommand(); skdo0.CommandText = sSQL;
 			String PN=Convert.ToString(skdo0.ExecuteScalar());
 			// The override table is read only if its PropertyName column exists; otherwise the
 			// version stays 0.
@@ -54,7 +54,7 @@ public class DBConnection
 			{
 				// überschriebene Versionsnumer ermitteln
 				sSQL="Select PropertyValue From tdGeneralProperties Where PropertyName='SysOverwriteDBVersion'";
-				SqlCommand skdo = new SqlCommand(sSQL, skv);
+				System.Data.IDbCommand skdo = skv.CreateCommand(); skdo.CommandText = sSQL;
 				wert=Convert.ToString(skdo.ExecuteScalar());
 			}
 			offen=false;
@@ -75,7 +75,7 @@ public class DBConnection
 		    try	{
 				skv.Open();
 				String sSQL = "SELECT CONVERT(nvarchar,SERVERPROPERTY('ProductVersion'))";
-				SqlCommand skdo1 = new SqlCommand(sSQL, skv);
+				System.Data.IDbCommand skdo1 = skv.CreateCommand(); skdo1.CommandText = sSQL;
 				wert=Convert.ToString(skdo1.ExecuteScalar());
 				
 				skv.Close();
@@ -157,13 +157,14 @@ public class DBConnection
 			sConnection += ";Pooling=no";
 		
 		sConnection += ";Integrated Security=false";
+		if (SqlServer.StandInConnection.Handles(sConnection)) return new SqlServer.StandInConnection(sConnection);
 	
         return new System.Data.SqlClient.SqlConnection(sConnection);
     }
 
     public static System.Data.IDbCommand GetCommand(string sCmd, System.Data.IDbConnection cnn)
     {
-        System.Data.IDbCommand skv = new System.Data.SqlClient.SqlCommand(sCmd, (System.Data.SqlClient.SqlConnection)cnn);
+        System.Data.IDbCommand skv = cnn is SqlServer.StandInConnection s ? s.CreateCommand(sCmd) : new System.Data.SqlClient.SqlCommand(sCmd, (System.Data.SqlClient.SqlConnection)cnn);
 		// 600 seconds, so long-running statements are not cut off at the default timeout.
 		skv.CommandTimeout = 600;
 		return skv;

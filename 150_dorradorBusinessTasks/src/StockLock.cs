@@ -3,11 +3,11 @@ using System.Collections.Generic;
 
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
+using Extensions = dorrador.Sys.Data.Extensions;
 
 using static dorrador.Sys.Tools.StringFunctions;
 using static dorrador.Sys.Data.DataTools;
 using static dorrador.Sys.Tools.DataTypeFunctions;
-using static dorrador.Sys.Tools.PathFunctions;
 
 
 namespace dorrador.BusinessTasks
@@ -16,6 +16,12 @@ namespace dorrador.BusinessTasks
 	{
 		public class StockLock
 		{
+			// Lock on a warehouse for all products (called by the warehouse structure screen, 074).
+			public static int glSetLock(ClientInfo oClientInfo, int lLockReference, string sLockType, string sMovementExclusion, int lWarehouseID)
+			{
+				return glSetLock(oClientInfo, lLockReference, sLockType, sMovementExclusion, lWarehouseID, "", "", "");
+			}
+
 			/*<Method Name="glSetLock">
     <Description>Lagersperre setzen</Description>
     <ReturnValue>Neue Sperre</ReturnValue>

@@ -34,7 +34,7 @@ namespace dorrador.Sys.Main
             Recordset rs;
             string Placeholder;
 
-            rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsPlaceholders", "", "", "", Data.PublicEnums.wfEnumDataSources.wfSourceGlobal);
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsPlaceholders", "", "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rs.EOF)
             {
                 // A placeholder matches both under its stored name and under its translated name,
@@ -43,12 +43,12 @@ namespace dorrador.Sys.Main
                 Placeholder = "$" + rs.get_Fields("PlaceholderDesc").sValue + "$";
                 // A placeholder whose module is not available for the client is left untouched in
                 // the text.
-                if (StringFunctions.InStr(1, sText, Placeholder, true) > 0 && AddInModules.gbModuleAvailable(oClientInfo, rs.get_Item("PartnerID").sValue, rs.get_Item("ModuleID").sValue))
+                if (StringFunctions.InStr(1, sText, Placeholder, true) > 0 && AddInModules.gbModuleAvailable(oClientInfo, rs["PartnerID"].sValue, rs["ModuleID"].sValue))
                     sText = msReplacePlaceholder(oClientInfo, lAddressID, lContactID, sText, rs, Placeholder, bXmlEncode, sEntity, lRecordID);
                 // If the translation equals the stored name, this second check finds nothing left,
                 // because the first replacement already removed every occurrence.
                 Placeholder = "$" + Dictionary.gsTranslate(oClientInfo, rs.get_Fields("PlaceholderDesc").sValue) + "$";
-                if (StringFunctions.InStr(1, sText, Placeholder, true) > 0 && AddInModules.gbModuleAvailable(oClientInfo, rs.get_Item("PartnerID").sValue, rs.get_Item("ModuleID").sValue))
+                if (StringFunctions.InStr(1, sText, Placeholder, true) > 0 && AddInModules.gbModuleAvailable(oClientInfo, rs["PartnerID"].sValue, rs["ModuleID"].sValue))
                     sText = msReplacePlaceholder(oClientInfo, lAddressID, lContactID, sText, rs, Placeholder, bXmlEncode, sEntity, lRecordID);
                 rs.MoveNext();
             }
@@ -96,8 +96,8 @@ namespace dorrador.Sys.Main
             lRelDestTyp = rs.get_Fields("PlaceholderRelDestTyp").lValue;
             sRelDestTable = rs.get_Fields("PlaceholderRelDestTable").sValue;
             sRelDestField = rs.get_Fields("PlaceholderRelDestField").sValue;
-            sTableClause = rs.get_Item("PlaceHolderTableClause").sValue;
-            sRelTableClause = rs.get_Item("PlaceHolderRelTableClause").sValue;
+            sTableClause = rs["PlaceHolderTableClause"].sValue;
+            sRelTableClause = rs["PlaceHolderRelTableClause"].sValue;
             // In the type 1 branches only tdContacts is keyed by ContactID. Every other table is
             // assumed to carry an AddressID column.
             if (lType == 1)

@@ -29,7 +29,7 @@ namespace dorrador.Sys.Main
             PublicEnums.wfEnumSysLockTypes nSysLockType = PublicEnums.wfEnumSysLockTypes.wfSysLockTypeExclusive;
             string sLockObject = sProcessName;
             string sSharedLockObject = "";
-            if (DataMethods.gbGetDBValue(oClientInfo, "NoSysLock", "tsServerProcesses", "ProcessName=" + DataTools.gsStr2Sql(sProcessName), false, Data.PublicEnums.wfEnumDataSources.wfSourceGlobal))
+            if (DataMethods.gbGetDBValue(oClientInfo, "NoSysLock", "tsServerProcesses", "ProcessName=" + DataTools.gsStr2Sql(sProcessName), false, Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                 bLocking = false;
             // A client lock type of -1 disables locking. 10 takes a shared lock. 11 takes an
             // exclusive lock per division plus a shared lock on the process name. Any other value
@@ -182,7 +182,7 @@ namespace dorrador.Sys.Main
             bool bLocking = true;
             string sLockObject = sProcessName;
             string sSharedLockObject = "";
-            if (DataMethods.gbGetDBValue(oClientInfo, "NoSysLock", "tsServerProcesses", "ProcessName=" + DataTools.gsStr2Sql(sProcessName), false, Data.PublicEnums.wfEnumDataSources.wfSourceGlobal))
+            if (DataMethods.gbGetDBValue(oClientInfo, "NoSysLock", "tsServerProcesses", "ProcessName=" + DataTools.gsStr2Sql(sProcessName), false, Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                 bLocking = false;
             int lLockType = ClientValues.glGetClientValue(oClientInfo, "ServerProcess_" + sProcessName + "_SysLockType");
             if (lLockType == -1)
@@ -230,7 +230,7 @@ namespace dorrador.Sys.Main
         private static IServerProcess moInitProcess(ClientInfo oClientInfo, string sProcessName, ref int lBatchSize)
         {
             IServerProcess moInitProcess;
-            Recordset rsProcess = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsServerProcesses", "ProcessName=" + DataTools.gsStr2Sql(sProcessName), "", "", Data.PublicEnums.wfEnumDataSources.wfSourceGlobal);
+            Recordset rsProcess = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsServerProcesses", "ProcessName=" + DataTools.gsStr2Sql(sProcessName), "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (rsProcess.EOF)
             {
                 oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler beim Initialisieren des Prozesses"), "", Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
@@ -238,7 +238,7 @@ namespace dorrador.Sys.Main
             }
             try
             {
-                moInitProcess = (IServerProcess)BasicFunctions.CreateObject(rsProcess.get_Item("BusinessComponent").sValue, rsProcess.get_Item("BusinessTask").sValue);
+                moInitProcess = (IServerProcess)BasicFunctions.CreateObject(rsProcess["BusinessComponent"].sValue, rsProcess["BusinessTask"].sValue);
             }
             catch (Exception eException)
             {
@@ -250,7 +250,7 @@ namespace dorrador.Sys.Main
             // no override.
             lBatchSize = ClientValues.glGetClientValue(oClientInfo, "ServerProcess_" + sProcessName + "_BatchSize");
             if (lBatchSize == 0)
-                lBatchSize = rsProcess.get_Item("BatchSize").lValue;
+                lBatchSize = rsProcess["BatchSize"].lValue;
             return moInitProcess;
         }
 

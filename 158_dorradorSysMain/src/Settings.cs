@@ -21,17 +21,17 @@ namespace dorrador.Sys.Main
         {
             string sCond = "Setting=" + DataTools.gsStr2Sql(sSetting);
             string sVal = DataTools.gsStr2Sql(Convert.ToString(vntValue));
-            if (DataMethods.gbDBExists(oClientInfo, "Setting", "tsSettings", sCond, Data.PublicEnums.wfEnumDataSources.wfSourceGlobalNoCache))
+            if (DataMethods.gbDBExists(oClientInfo, "Setting", "tsSettings", sCond, Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 // = DBUpdate
-                if (DataMethods2.glDBUpdate(oClientInfo, "tsSettings", "SettingValue=" + sVal, sCond, Data.PublicEnums.wfEnumDataSources.wfSourceGlobalNoCache) == 1)
+                if (DataMethods2.glDBUpdate(oClientInfo, "tsSettings", "SettingValue=" + sVal, sCond, Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == 1)
                     return true;
             }
             else
             {
                 // = DBInsert
                 string sSQL = "INSERT INTO tsSettings(Setting,SettingValue)VALUES(" + DataTools.gsStr2Sql(sSetting) + "," + sVal + ")";
-                if (DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfSourceGlobalNoCache) == 1)
+                if (DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == 1)
                     return true;
             }
             return false;
@@ -42,7 +42,7 @@ namespace dorrador.Sys.Main
             string sCond;
 
             sCond = "Setting=" + DataTools.gsStr2Sql(sSetting);
-            gvntGetSetting = DataMethods.gvntGetDBValue(oClientInfo, "SettingValue", "tsSettings", sCond, vntDefault, Data.PublicEnums.wfEnumDataSources.wfSourceGlobalNoCache);
+            gvntGetSetting = DataMethods.gvntGetDBValue(oClientInfo, "SettingValue", "tsSettings", sCond, vntDefault, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return gvntGetSetting;
         }
         public static string gsGetSetting(ClientInfo oClientInfo, string sSetting, string sDefault = "")
@@ -70,11 +70,11 @@ namespace dorrador.Sys.Main
             {
                 case wfEnumPageSize.wfPageSizeBrowser:
                     {
-                        return DataMethods.glGetDBValueGlobalCache(oClientInfo, "SettingValue", "tsSettings", "Setting = 'PageSizeBrowser'", 50, Data.PublicEnums.wfEnumDataSources.wfSourceGlobalNoCache);
+                        return DataMethods.glGetDBValueGlobalCache(oClientInfo, "SettingValue", "tsSettings", "Setting = 'PageSizeBrowser'", 50, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                 case wfEnumPageSize.wfPageSizeReporting:
                     {
-                        return DataMethods.glGetDBValueGlobalCache(oClientInfo, "SettingValue", "tsSettings", "Setting = 'PageSizeReporting'", 15, Data.PublicEnums.wfEnumDataSources.wfSourceGlobalNoCache);
+                        return DataMethods.glGetDBValueGlobalCache(oClientInfo, "SettingValue", "tsSettings", "Setting = 'PageSizeReporting'", 15, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                 default:
                     {

@@ -149,7 +149,7 @@ namespace dorrador.Sys.Main
                     " AND EventType=" + nEventType, "", "EventIndex",
                     Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem);
 
-                var sTime = oClientInfo.oGlobalMemoryCache.gsGetValue("wfGlobal", "SysEvents", "Log", "LogTime");
+                var sTime = oClientInfo.oGlobalMemoryCache.gsGetValue("wfGlobal", "SysEvents", "Log", "LogTime", "");
                 if (string.IsNullOrEmpty(sTime))
                 {
                     sTime = Settings.gsGetSetting(oClientInfo, "SysEventLogTimeMilliseconds", "0");
@@ -167,7 +167,7 @@ namespace dorrador.Sys.Main
                     " AND EventName=" + DataTools.gsStr2Sql(sEventName) +
                     " AND EventType=" + nEventType, "", "EventIndex",
                     Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem);
-                var sTime = oClientInfo.oSessionCache.gsGetValue("SysEvents", "Log", "LogTime");
+                var sTime = oClientInfo.oSessionCache.gsGetValue("SysEvents", "Log", "LogTime", "");
                 if (string.IsNullOrEmpty(sTime))
                 {
                     sTime = Settings.gsGetSetting(oClientInfo, "SysEventLogTimeMilliseconds", "0");

@@ -78,12 +78,12 @@ namespace dorrador.Sys.Main
             DateTime dPass = DateTime.Now;
             while (true)
             {
-                oClientInfo.oDataConn.gbBeginTrans(oClientInfo, Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+                oClientInfo.oDataConn.gbBeginTrans(oClientInfo, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (gbCheckSysLock(oClientInfo, nLockType, sLockName, sLockID, ref sErrMsg, true))
                     break;
 
-                oClientInfo.oDataConn.gbCommitTrans(oClientInfo, Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+                oClientInfo.oDataConn.gbCommitTrans(oClientInfo, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (DataTypeFunctions.DateDiff("s", dPass, DateTime.Now) > lTimeout)
                     return false;
@@ -96,13 +96,13 @@ namespace dorrador.Sys.Main
                      " AND LockName=" + DataTools.gsStr2Sql(sLockName) + 
                      " AND LockObjectID=" + DataTools.gsStr2Sql(sLockID);
 
-            if (DataMethods.gbDBExists(oClientInfo, "LockName", "tsClientSysLocks", sWhere, Data.PublicEnums.wfEnumDataSources.wfDataSourceClient))
+            if (DataMethods.gbDBExists(oClientInfo, "LockName", "tsClientSysLocks", sWhere, Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 var sUpdateList = "LockCount=LockCount+1";
                 if (nLockType == PublicEnums.wfEnumSysLockTypes.wfSysLockTypePrivate)
                     sUpdateList += ",LockType=1";
 
-                DataMethods2.glDBUpdate(oClientInfo, "tsClientSysLocks", sUpdateList, sWhere, Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+                DataMethods2.glDBUpdate(oClientInfo, "tsClientSysLocks", sUpdateList, sWhere, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             else
             {
@@ -114,7 +114,7 @@ namespace dorrador.Sys.Main
                              DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) + "," +
                              Convert.ToString((int)nLockType) + ",1";
 
-                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsClientSysLocks(" + sFieldList + ") VALUES(" + sValueList + ")", Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsClientSysLocks(" + sFieldList + ") VALUES(" + sValueList + ")", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             oParam = new DynamicObject();
@@ -123,7 +123,7 @@ namespace dorrador.Sys.Main
             oParam.set_Prop("LockID", sLockID);
             SysEvents.gbRaiseAfterEventObject(oClientInfo, "SysLocks", "SetSysLock", "", oParam);
 
-            return oClientInfo.oDataConn.gbCommitTrans(oClientInfo, Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+            return oClientInfo.oDataConn.gbCommitTrans(oClientInfo, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         public static bool gbCheckSysLock(ClientInfo oClientInfo, 
@@ -162,7 +162,7 @@ namespace dorrador.Sys.Main
 
             if (nLockType == PublicEnums.wfEnumSysLockTypes.wfSysLockTypeExclusive)
             {
-                frsLock = DataMethods.gfrsGetFastRecordset(oClientInfo, "UserName", sTable, sWhere, "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+                frsLock = DataMethods.gfrsGetFastRecordset(oClientInfo, "UserName", sTable, sWhere, "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (frsLock.EOF)
                     bLocked = true;
                 else
@@ -187,10 +187,10 @@ namespace dorrador.Sys.Main
             else if (nLockType == PublicEnums.wfEnumSysLockTypes.wfSysLockTypePrivate)
             {
                 bAvailable = false;
-                frsLock = DataMethods.gfrsGetFastRecordset(oClientInfo, "UserName", sTable, sWhere + " AND LockType=2", "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+                frsLock = DataMethods.gfrsGetFastRecordset(oClientInfo, "UserName", sTable, sWhere + " AND LockType=2", "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (frsLock.EOF)
                 {
-                    frsLock = DataMethods.gfrsGetFastRecordset(oClientInfo, "UserName", sTable, sWhere + " AND UserName<>" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+                    frsLock = DataMethods.gfrsGetFastRecordset(oClientInfo, "UserName", sTable, sWhere + " AND UserName<>" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (frsLock.EOF)
                         bAvailable = true;
                 }
@@ -217,11 +217,11 @@ namespace dorrador.Sys.Main
             else
             {
                 bAvailable = false;
-                frsLock = DataMethods.gfrsGetFastRecordset(oClientInfo, "UserName", sTable, sWhere + " AND LockType=2", "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+                frsLock = DataMethods.gfrsGetFastRecordset(oClientInfo, "UserName", sTable, sWhere + " AND LockType=2", "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (frsLock.EOF)
                 {
                     frsLock = DataMethods.gfrsGetFastRecordset(oClientInfo, "UserName", "tsClientSysLocks",
-                        sWhere + " AND LockType=2" + " AND UserName<>" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+                        sWhere + " AND LockType=2" + " AND UserName<>" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (frsLock.EOF)
                         bAvailable = true;
                 }
@@ -261,10 +261,10 @@ namespace dorrador.Sys.Main
                      " AND LockName="  + DataTools.gsStr2Sql(sLockName) +
                      " AND LockObjectID=" + DataTools.gsStr2Sql(sLockID);
 
-            DataMethods2.glDBUpdate(oClientInfo, "tsClientSysLocks", "LockCount = LockCount-1", sWhere, Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+            DataMethods2.glDBUpdate(oClientInfo, "tsClientSysLocks", "LockCount = LockCount-1", sWhere, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sWhere += " AND LockCount<1";
-            DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", sWhere, Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+            DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", sWhere, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             oParam = new DynamicObject();
             oParam.set_Prop("LockName", sLockName);
@@ -349,7 +349,7 @@ namespace dorrador.Sys.Main
             sMsgText = StringFunctions.Replace(sMsgText, "$1", sTemp);
 
             for (int i = 0; i <= BasicFunctions.UBound(sUsr); i++)
-                sUsr[i] = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", "UserInitials=" + DataTools.gsStr2Sql(sUsr[i]), sUsr[i], Data.PublicEnums.wfEnumDataSources.wfDataSourceClient);
+                sUsr[i] = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", "UserInitials=" + DataTools.gsStr2Sql(sUsr[i]), sUsr[i], Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             sMsgText = StringFunctions.Replace(sMsgText, "$2", StringFunctions.Join(sUsr, ","));
 

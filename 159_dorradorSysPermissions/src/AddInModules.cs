@@ -32,7 +32,7 @@ namespace dorrador.Sys.Permissions
                     sValue = oClientInfo.oSessionCache.gsGetValue("Permissions", "AddInModule", "Use");
                     if (string.IsNullOrEmpty(sValue))
                     {
-                        if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName='UseAddInPermissions'", 0, wfEnumDataSources.wfDBCache) == 0) sValue = "0"; else sValue = "-1";
+                        if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName='UseAddInPermissions'", 0, wfEnumDataSources.wfDataSourceData) == 0) sValue = "0"; else sValue = "-1";
                         oClientInfo.oSessionCache.gbSetValue("Permissions", "AddInModule", "Use", sValue);
                     }
                     // With add-in permissions switched off, any available module is allowed
@@ -50,7 +50,7 @@ namespace dorrador.Sys.Permissions
 
                     // A missing permission row is inserted on first use, so the task permission
                     // exists before it is checked and can then be granted.
-                    if (!DataMethods.gbDBExists(oClientInfo, "PermissionName", "tsSecTaskPermissions", "PermissionName=" + sObjectName.gs2Sql(), wfEnumDataSources.wfDBCache))
+                    if (!DataMethods.gbDBExists(oClientInfo, "PermissionName", "tsSecTaskPermissions", "PermissionName=" + sObjectName.gs2Sql(), wfEnumDataSources.wfDataSourceData))
                     {
                         sPermissionDesc = "Zusatzmodul " + sPartnerID + " " + sModuleID;
                         sSQL = "INSERT INTO tsSecTaskPermissions(PermissionName,PermissionTree,PermissionDesc) VALUES(" + sObjectName.gs2Sql() + ",'<neu>'," + DataTools.gsStr2Sql(sPermissionDesc) + ")";
@@ -89,7 +89,7 @@ namespace dorrador.Sys.Permissions
             {
                 // A missing row reads as 0 and makes the module unavailable; the licence is
                 // checked only when IsAllowed is non-zero.
-                if (DataMethods.glGetDBValue(oClientInfo, "IsAllowed", "tsAddInModules", "PartnerID=" + DataTools.gsStr2Sql(sPartnerID) + " AND ModuleID=" + DataTools.gsStr2Sql(sModuleID), 0, wfEnumDataSources.wfDBCache) == 0) sValue = "0"; else
+                if (DataMethods.glGetDBValue(oClientInfo, "IsAllowed", "tsAddInModules", "PartnerID=" + DataTools.gsStr2Sql(sPartnerID) + " AND ModuleID=" + DataTools.gsStr2Sql(sModuleID), 0, wfEnumDataSources.wfDataSourceData) == 0) sValue = "0"; else
                 {
                     sValue = "-1";
                     if (!gbCheckLicense(oClientInfo, sPartnerID, sModuleID)) sValue = "0";
@@ -104,7 +104,7 @@ namespace dorrador.Sys.Permissions
 
         public static string gsGetLicenseNumber(ClientInfo oClientInfo, string sPartnerID, string sModuleID)
         {
-            return DataMethods.gsGetDBValue(oClientInfo, "LicenseNumber", "tsAddInModules", "PartnerID=" + DataTools.gsStr2Sql(sPartnerID) + " AND ModuleID=" + DataTools.gsStr2Sql(sModuleID), "", wfEnumDataSources.wfClientGlobalCache);
+            return DataMethods.gsGetDBValue(oClientInfo, "LicenseNumber", "tsAddInModules", "PartnerID=" + DataTools.gsStr2Sql(sPartnerID) + " AND ModuleID=" + DataTools.gsStr2Sql(sModuleID), "", wfEnumDataSources.wfDataSourceData);
         }
 
         /// <summary>
@@ -115,8 +115,8 @@ namespace dorrador.Sys.Permissions
         {
             string sLicenseNumber = gsGetLicenseNumber(oClientInfo, sPartnerID, sModuleID);
             if (string.IsNullOrEmpty(sLicenseNumber)) return true;
-            string sLicComponent = DataMethods.gsGetDBValue(oClientInfo, "LicComponent", "tsAddInModules", "PartnerID=" + DataTools.gsStr2Sql(sPartnerID) + " AND ModuleID=" + DataTools.gsStr2Sql(sModuleID), "", wfEnumDataSources.wfClientGlobalCache);
-            string sLicBusinessTask = DataMethods.gsGetDBValue(oClientInfo, "LicBusinessTask", "tsAddInModules", "PartnerID=" + DataTools.gsStr2Sql(sPartnerID) + " AND ModuleID=" + DataTools.gsStr2Sql(sModuleID), "", wfEnumDataSources.wfClientGlobalCache);
+            string sLicComponent = DataMethods.gsGetDBValue(oClientInfo, "LicComponent", "tsAddInModules", "PartnerID=" + DataTools.gsStr2Sql(sPartnerID) + " AND ModuleID=" + DataTools.gsStr2Sql(sModuleID), "", wfEnumDataSources.wfDataSourceData);
+            string sLicBusinessTask = DataMethods.gsGetDBValue(oClientInfo, "LicBusinessTask", "tsAddInModules", "PartnerID=" + DataTools.gsStr2Sql(sPartnerID) + " AND ModuleID=" + DataTools.gsStr2Sql(sModuleID), "", wfEnumDataSources.wfDataSourceData);
             if (string.IsNullOrEmpty(sLicComponent) || string.IsNullOrEmpty(sLicBusinessTask)) return false;
 
             IAddInModuleLicense oLicenseComponent;

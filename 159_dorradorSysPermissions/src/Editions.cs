@@ -20,16 +20,16 @@ namespace dorrador.Sys.Permissions
             string sSimUser = Permissions.gsGetSimUser(oClientInfo);
             if (string.IsNullOrEmpty(sSimUser)) sUser = oClientInfo.oClientProperties.sCurrentUser; else sUser = sSimUser;
             if (string.IsNullOrEmpty(sUser)) return "";
-            sEdition = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "Edition", "tsUserEditions", "UserName=" + sUser.gs2Sql() + " AND UserType=0", "", wfEnumDataSources.wfCache);
+            sEdition = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "Edition", "tsUserEditions", "UserName=" + sUser.gs2Sql() + " AND UserType=0", "", wfEnumDataSources.wfDataSourceData);
             if (string.IsNullOrEmpty(sEdition))
             {
                 // MasterUser holds a user name, so it is mapped back to initials before the second
                 // lookup by UserName.
-                sUser = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "MasterUser", "tsUsers", "UserInitials=" + sUser.gs2Sql(), "", wfEnumDataSources.wfCache);
+                sUser = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "MasterUser", "tsUsers", "UserInitials=" + sUser.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
                 if (string.IsNullOrEmpty(sUser)) return "";
-                sUser = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "UserInitials", "tsUsers", "UserName=" + sUser.gs2Sql(), "", wfEnumDataSources.wfCache);
+                sUser = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "UserInitials", "tsUsers", "UserName=" + sUser.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
                 if (string.IsNullOrEmpty(sUser)) return "";
-                sEdition = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "Edition", "tsUserEditions", "UserName=" + sUser.gs2Sql() + " AND UserType=0", "", wfEnumDataSources.wfCache);
+                sEdition = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "Edition", "tsUserEditions", "UserName=" + sUser.gs2Sql() + " AND UserType=0", "", wfEnumDataSources.wfDataSourceData);
             }
             return sEdition;
         }
@@ -89,7 +89,7 @@ namespace dorrador.Sys.Permissions
             {
                 // Unlike gsGetUserEdition, this lookup has no UserType filter and no master user
                 // fallback.
-                string sUserEdition = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "Edition", "tsUserEditions", "UserName=" + sUserName.gs2Sql(), "", wfEnumDataSources.wfCache);
+                string sUserEdition = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "Edition", "tsUserEditions", "UserName=" + sUserName.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
                 return gbCheckDBEditions(oClientInfo, sEditionFlags) && mbCheckEdition(oClientInfo, sEditionFlags, sUserEdition);
             }
         }
@@ -128,7 +128,7 @@ namespace dorrador.Sys.Permissions
                 sUserEdition = oCache.gsGetValue("Permissions", "Editions", "DBEdition", "$x$");
                 if (sUserEdition == "$x$")
                 {
-                    sUserEdition = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "Edition", "tsDatabases", "DatabaseName=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase), "", wfEnumDataSources.wfCache);
+                    sUserEdition = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "Edition", "tsDatabases", "DatabaseName=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase), "", wfEnumDataSources.wfDataSourceData);
                     // When the database has no edition of its own, the application's licensed
                     // edition is used.
                     if (string.IsNullOrEmpty(sUserEdition)) sUserEdition = License.License.gsGetAppEdition(oClientInfo.sAppName, oClientInfo.oClientProperties.sCurrentDatabase);
@@ -158,7 +158,7 @@ namespace dorrador.Sys.Permissions
             // Results are cached per uppercased list, as -1 or 0.
             if (oClientInfo.oSessionCache.gbExistsValue("Editions", "CheckCountry", sCountry)) return DataTypeFunctions.gbCBool(oClientInfo.oSessionCache.glGetValue("Editions", "CheckCountry", sCountry));
 
-            String sSystemCountry = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='Country'  AND DivisionNr=0  AND FiscalYear=0", "", wfEnumDataSources.wfDBCache);
+            String sSystemCountry = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='Country'  AND DivisionNr=0  AND FiscalYear=0", "", wfEnumDataSources.wfDataSourceData);
             // An unconfigured system country matches nothing, and that result is not cached.
             if (string.IsNullOrEmpty(sSystemCountry)) return false;
             sSystemCountry = StringFunctions.UCase(sSystemCountry);
@@ -185,7 +185,7 @@ namespace dorrador.Sys.Permissions
         private static string msNamedEdition(ClientInfo oClientInfo, string sEditionFlags)
         {
             if (StringFunctions.LCase(StringFunctions.Left(sEditionFlags, 7)) != "edition") return sEditionFlags;
-            return DataMethods.gsGetDBValue(oClientInfo, "Edition", "tsNamedEditions", "EditionName=" + StringFunctions.Mid(sEditionFlags, 8).gs2Sql(), "", wfEnumDataSources.wfClientGlobalCache);
+            return DataMethods.gsGetDBValue(oClientInfo, "Edition", "tsNamedEditions", "EditionName=" + StringFunctions.Mid(sEditionFlags, 8).gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
         }
 
         /// <summary>

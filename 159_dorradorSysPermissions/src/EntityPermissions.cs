@@ -5,6 +5,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using static dorrador.Sys.Tools.StringFunctions;
+using static dorrador.Sys.Tools.BooleanFunctions;
 using static dorrador.Sys.Tools.DataTypeFunctions;
 using static dorrador.Sys.Data.Extensions;
 using static dorrador.Sys.Data.DataMethods;

@@ -22,12 +22,12 @@ namespace dorrador.Sys.Permissions
 			string sOwner = "";
 			try
 			{
-				sDBTable = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "DBTableName", "tsEntities", "EntityID=" + lEntityID.ToString(), "", PublicEnums.wfEnumDataSources.DATASOURCE_MASTER);
-				sDBIndex = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "DBIndexField", "tsEntities", "EntityID=" + lEntityID.ToString(), "", PublicEnums.wfEnumDataSources.DATASOURCE_MASTER);
-				string sOwnerField = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "DBOwnerField", "tsEntities", "EntityID=" + lEntityID.ToString(), "Owner", PublicEnums.wfEnumDataSources.DATASOURCE_MASTER);
+				sDBTable = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "DBTableName", "tsEntities", "EntityID=" + lEntityID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				sDBIndex = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "DBIndexField", "tsEntities", "EntityID=" + lEntityID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				string sOwnerField = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "DBOwnerField", "tsEntities", "EntityID=" + lEntityID.ToString(), "Owner", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (sOwnerField.bIsNullOrEmpty())
 					sOwnerField = "Owner";
-				sOwner = DataMethods.gsGetDBValue(oClientInfo, sOwnerField, sDBTable, sDBIndex + "=" + lItemID.ToString(), "", PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT);
+				sOwner = DataMethods.gsGetDBValue(oClientInfo, sOwnerField, sDBTable, sDBIndex + "=" + lItemID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			}
 			catch (System.Exception Ex)
 			{
@@ -94,7 +94,7 @@ namespace dorrador.Sys.Permissions
 				sEntityItemQuery = " ItemID=" + lItemID.ToString() + " AND EntityID=" + lEntityID.ToString() + " AND UserName=" + sUserInitials.gs2Sql() + " AND UserType=" + lUserType.ToString();
 				// A missing row gives 0, which matches none of the cases below, so the check goes
 				// on to the group approvals.
-				sOldPermission = (Permissions.wfEnumPermissions)DataMethods.glGetDBValue(oClientInfo, "Permission", "tsSecItemApprovals", sEntityItemQuery, 0, PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT);
+				sOldPermission = (Permissions.wfEnumPermissions)DataMethods.glGetDBValue(oClientInfo, "Permission", "tsSecItemApprovals", sEntityItemQuery, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 				// A direct Denied row always wins, even over a group that grants access. A direct
 				// ReadOnly row refuses write access without looking at groups.
 				if (sOldPermission == Permissions.wfEnumPermissions.wfPermissionDenied)
@@ -116,7 +116,7 @@ namespace dorrador.Sys.Permissions
 					// Any group row with Permission=2 blocks access before the user's own Allowed
 					// is honoured. No shown path reaches here with an Allowed row, so the later
 					// Allowed test only acts as a guard.
-					if(DataMethods.gbDBExists(oClientInfo, "Permission", "tsSecItemApprovals", " ItemID=" + lItemID.ToString() + " AND EntityID=" + lEntityID.ToString() + " AND UserName IN(" + sGroups + ") AND UserType=-1 AND Permission=2", PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT))
+					if(DataMethods.gbDBExists(oClientInfo, "Permission", "tsSecItemApprovals", " ItemID=" + lItemID.ToString() + " AND EntityID=" + lEntityID.ToString() + " AND UserName IN(" + sGroups + ") AND UserType=-1 AND Permission=2", PublicEnums.wfEnumDataSources.wfDataSourceData))
 						return false;
 				}
 				
@@ -133,7 +133,7 @@ namespace dorrador.Sys.Permissions
 					else
 						sEntityItemQuery += " AND (Permission=3 OR Permission=1)";
 
-					if (DataMethods.gbDBExists(oClientInfo, "Permission", "tsSecItemApprovals", sEntityItemQuery, PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT))
+					if (DataMethods.gbDBExists(oClientInfo, "Permission", "tsSecItemApprovals", sEntityItemQuery, PublicEnums.wfEnumDataSources.wfDataSourceData))
 					{
 						return true;
 					}
@@ -164,7 +164,7 @@ namespace dorrador.Sys.Permissions
 			if (bAdmin || bItemOwner)
 			{
 				string sEntityItemQuery = " ItemID=" + lItemID.ToString() + " AND EntityID=" + lEntityID.ToString() + " AND UserName=" + sUserInitials.gs2Sql() + " AND UserType=" + lUserType.ToString();
-				if(DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sEntityItemQuery, PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT))
+				if(DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sEntityItemQuery, PublicEnums.wfEnumDataSources.wfDataSourceData))
 					DataMethods2.glDBUpdate(oClientInfo, "tsSecItemApprovals", "Permission=" + DataTypeFunctions.glCInt(sAccess).ToString(), sEntityItemQuery);
 				else
 				{
@@ -194,7 +194,7 @@ namespace dorrador.Sys.Permissions
 				// The row is deleted only when exactly one row matches. The match ignores
 				// UserType, so a name stored both as a user and as a group gives two rows and
 				// nothing is removed. True is still returned in that case.
-				if (DataMethods.glGetDBCount(oClientInfo, "tsSecItemApprovals", sEntityItemQuery, "*", PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT) == 1)
+				if (DataMethods.glGetDBCount(oClientInfo, "tsSecItemApprovals", sEntityItemQuery, "*", PublicEnums.wfEnumDataSources.wfDataSourceData) == 1)
 				{
 					sDeleteQuery = "DELETE tsSecItemApprovals WHERE " + sEntityItemQuery;
 					DataMethods2.glDBExecute(oClientInfo, sDeleteQuery);
@@ -234,7 +234,7 @@ namespace dorrador.Sys.Permissions
 			if (bAdmin || (bItemOwnerFrom && bItemOwnerTo))
 			{
 				sSql = "ItemID=" + lItemIDFrom.ToString() + " AND EntityID=" + lEntityIDFrom.ToString();
-				rsItemApproval = DataMethods.grsGetDBRecordset(oClientInfo, "UserName,UserType,Permission", "tsSecItemApprovals", sSql, "", "", PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT);
+				rsItemApproval = DataMethods.grsGetDBRecordset(oClientInfo, "UserName,UserType,Permission", "tsSecItemApprovals", sSql, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				while (!rsItemApproval.EOF)
 				{
 					sUserName = rsItemApproval.get_Fields("UserName").sValue;

@@ -38,10 +38,10 @@ namespace dorrador.Sys.Permissions
 			if (!bWithInActive)
 			{
 				sQuery = sQuery.gsClauseAnd("ug.InActive=0");
-				rsGroups = DataMethods.grsGetDBRecordsetCache(oClientInfo, "UserGroup", "tsUserGroupMembers um LEFT JOIN tsUserGroups ug ON um.UserGroup=ug.UserGroupInitials", sQuery, "", "", PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT);
+				rsGroups = DataMethods.grsGetDBRecordsetCache(oClientInfo, "UserGroup", "tsUserGroupMembers um LEFT JOIN tsUserGroups ug ON um.UserGroup=ug.UserGroupInitials", sQuery, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			}
 			else
-				rsGroups = DataMethods.grsGetDBRecordsetCache(oClientInfo, "UserGroup", "tsUserGroupMembers", sQuery, "", "", PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT);
+				rsGroups = DataMethods.grsGetDBRecordsetCache(oClientInfo, "UserGroup", "tsUserGroupMembers", sQuery, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rsGroups.EOF)
 			{
 				// The list is kept as ";A;B;" during the loop so that the ";X;" search only
@@ -130,10 +130,10 @@ namespace dorrador.Sys.Permissions
 			if (!bWithInActive)
 			{
 				sQuery = sQuery.gsClauseAnd("ug.InActive=0");
-				rsGroups = DataMethods.grsGetDBRecordsetCache(oClientInfo, "UserGroup", "tsUserGroupMembers um LEFT JOIN tsUserGroups ug ON um.UserGroup=ug.UserGroupInitials", sQuery, "", "", PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT);
+				rsGroups = DataMethods.grsGetDBRecordsetCache(oClientInfo, "UserGroup", "tsUserGroupMembers um LEFT JOIN tsUserGroups ug ON um.UserGroup=ug.UserGroupInitials", sQuery, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			}
 			else
-				rsGroups = DataMethods.grsGetDBRecordsetCache(oClientInfo, "UserGroup", "tsUserGroupMembers", sQuery, "", "", PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT);
+				rsGroups = DataMethods.grsGetDBRecordsetCache(oClientInfo, "UserGroup", "tsUserGroupMembers", sQuery, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			while (!rsGroups.EOF)
 			{
@@ -184,10 +184,10 @@ namespace dorrador.Sys.Permissions
 			if (!bWithInActive)
 			{
 				sQuery = sQuery.gsClauseAnd("ug.InActive=0");
-				rsGroups = DataMethods.grsGetDBRecordsetCache(oClientInfo, "MemberName", "tsUserGroupMembers um LEFT JOIN tsUserGroups ug ON um.MemberName=ug.UserGroupInitials", sQuery, "", "",  PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT);
+				rsGroups = DataMethods.grsGetDBRecordsetCache(oClientInfo, "MemberName", "tsUserGroupMembers um LEFT JOIN tsUserGroups ug ON um.MemberName=ug.UserGroupInitials", sQuery, "", "",  PublicEnums.wfEnumDataSources.wfDataSourceData);
 			}
 			else
-				rsGroups = DataMethods.grsGetDBRecordsetCache(oClientInfo, "MemberName", "tsUserGroupMembers", sQuery, "", "", PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT);
+				rsGroups = DataMethods.grsGetDBRecordsetCache(oClientInfo, "MemberName", "tsUserGroupMembers", sQuery, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rsGroups.EOF)
 			{
 				sMemberName = rsGroups.get_Fields("MemberName").sValue;
@@ -206,7 +206,7 @@ namespace dorrador.Sys.Permissions
 
 		public static void gRefreshListViewPrintPermissionDesc(ClientInfo oClientInfo)
 		{
-			FastRecordset rsPermissions = DataMethods.gfrsGetFastRecordset(oClientInfo, "PermissionName", "tsSecTaskPermissions", "PermissionDesc Like 'LVPrint%'", "", "", PublicEnums.wfEnumDataSources.DATASOURCE_CURRENT);
+			FastRecordset rsPermissions = DataMethods.gfrsGetFastRecordset(oClientInfo, "PermissionName", "tsSecTaskPermissions", "PermissionDesc Like 'LVPrint%'", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rsPermissions.EOF)
 			{
 				// Mid from position 9 drops the first eight characters of the permission name
@@ -233,7 +233,7 @@ namespace dorrador.Sys.Permissions
 				// The name starts at position 16, after the 14-character "entitylistview" and one
 				// separator character.
 				string sEntityName = StringFunctions.Mid(sPermName, 16);
-				sPermDesc = DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsEntities", "EntityName=" + sEntityName.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.DATASOURCE_MASTER);
+				sPermDesc = DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsEntities", "EntityName=" + sEntityName.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				sPermDesc = "Datensatzliste " + sPermDesc;
 				return sPermDesc;
 			}
@@ -247,8 +247,8 @@ namespace dorrador.Sys.Permissions
 				{
 					string sBaseEditName = arrPermName[1];
 					string sPageName = arrPermName[2];
-					string sBaseEditDesc = DataMethods.gsGetDBValue(oClientInfo, "BaseEditDesc", "tsBaseEdit", "BaseEditName=" + sBaseEditName.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.DATASOURCE_MASTER);
-					string sPageDesc = DataMethods.gsGetDBValue(oClientInfo, "PageDesc", "tsBaseEditPages", "BaseEditName=" + sBaseEditName.gsStr2Sql() + " AND PageName=" + sPageName.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.DATASOURCE_MASTER);
+					string sBaseEditDesc = DataMethods.gsGetDBValue(oClientInfo, "BaseEditDesc", "tsBaseEdit", "BaseEditName=" + sBaseEditName.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+					string sPageDesc = DataMethods.gsGetDBValue(oClientInfo, "PageDesc", "tsBaseEditPages", "BaseEditName=" + sBaseEditName.gsStr2Sql() + " AND PageName=" + sPageName.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					sPermDesc = "Datensatzregister " + sBaseEditDesc + " " + sPageDesc;
 					return sPermDesc;
 				}
@@ -269,7 +269,7 @@ namespace dorrador.Sys.Permissions
 			// This is the fallback for every other name, and it takes the first menu entry whose
 			// command starts with the name. If nothing matches, the lowercased permission name
 			// itself is returned.
-			sPermDesc = DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", "ItemCommand like " + (sPermName + "%").gsStr2Sql(), "", PublicEnums.wfEnumDataSources.DATASOURCE_MASTER);
+			sPermDesc = DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", "ItemCommand like " + (sPermName + "%").gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (sPermDesc.bIsNotNullOrEmpty())
 				return sPermDesc;
 			else

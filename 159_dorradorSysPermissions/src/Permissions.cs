@@ -323,7 +323,7 @@ namespace dorrador.Sys.Permissions
 
 
             bDBEdition = Permissions.mbDBEdition(sDialog);
-            rs = DataMethods.grsGetDBRecordset(oClientInfo, "ItemID", "tsMenuTree", "ItemCommand Like " + (sDialog + "%").gsStr2Sql(),"","",PublicEnums.wfEnumDataSources.wfLocalDataSource);
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, "ItemID", "tsMenuTree", "ItemCommand Like " + (sDialog + "%").gsStr2Sql(),"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (rs.EOF) return true;
 
             while (!rs.EOF)
@@ -1004,7 +1004,7 @@ namespace dorrador.Sys.Permissions
             if (sSimUser.bIsNotNullOrEmpty()) sUserName = sSimUser;
 
             // Eltern prüfen
-            sParent = DataMethods.gsGetDBValue(oClientInfo, "ItemParent", "tsMenuTree", "ItemID=" + sItem.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfLocalDataSource);
+            sParent = DataMethods.gsGetDBValue(oClientInfo, "ItemParent", "tsMenuTree", "ItemID=" + sItem.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (sParent.bIsNotNullOrEmpty())
             {
                 if (!mbCheckMenuTreeItemPermission(oClientInfo, sParent, sUserName, bDBEdition)) return false;
@@ -1018,13 +1018,13 @@ namespace dorrador.Sys.Permissions
                 // exclusion applies. An empty EditionGO hides the item.
                 if (bKaufmann)
                 {
-                    sEdition = DataMethods.gsGetDBValue(oClientInfo, "EditionGO", "tsMenuTree", "ItemID=" + sItem.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfLocalDataSource);
+                    sEdition = DataMethods.gsGetDBValue(oClientInfo, "EditionGO", "tsMenuTree", "ItemID=" + sItem.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (sEdition.bIsNullOrEmpty()) return false;
                 }
                 else
                 {
-                    sEdition = DataMethods.gsGetDBValue(oClientInfo, "Edition", "tsMenuTree", "ItemID=" + sItem.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfLocalDataSource);
-                    sNotEdition = DataMethods.gsGetDBValue(oClientInfo, "NotEdition", "tsMenuTree", "ItemID=" + sItem.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfLocalDataSource);
+                    sEdition = DataMethods.gsGetDBValue(oClientInfo, "Edition", "tsMenuTree", "ItemID=" + sItem.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    sNotEdition = DataMethods.gsGetDBValue(oClientInfo, "NotEdition", "tsMenuTree", "ItemID=" + sItem.gsStr2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 if (bDBEdition)
                 {

@@ -31,7 +31,7 @@ namespace dorrador.Sys.Workflow
             sFilter = "(UserName IS NULL OR UserName=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) + ") AND (DivisionNr=0 OR DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr + ")";
             sFilter = sFilter.gsClauseAnd("EventID=" + lEventID);
 
-            rsRules = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdWorkflowRules", sFilter, "", "", PublicEnums.wfEnumDataSources.Cache);
+            rsRules = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdWorkflowRules", sFilter, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsRules.EOF)
             {
                 // Every matching rule runs, but only the last rule's result is kept; an earlier
@@ -70,7 +70,7 @@ namespace dorrador.Sys.Workflow
 
             // Conditions are read in ConditionID order, which matters because they are combined
             // left to right with no precedence: A OR B AND C is evaluated as (A OR B) AND C.
-            rsConditions = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdWorkflowRuleConditions", "RuleID=" + lRuleID, "", "ConditionID", PublicEnums.wfEnumDataSources.Cache);
+            rsConditions = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdWorkflowRuleConditions", "RuleID=" + lRuleID, "", "ConditionID", PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsConditions.EOF)
             {
                 bConditionResult = gbCheckCondition(oClientInfo, lEventID, rsConditions["ParamName"].sValue, rsConditions["Operator"].lValue, rsConditions["ParamValue"].sValue, oDynParams);
@@ -119,7 +119,7 @@ namespace dorrador.Sys.Workflow
 
             // The action type is mapped to its main type; an unknown type, or one missing from
             // tsWorkflowActionTypes (read as 0), runs as a task.
-            switch (DataMethods.glGetDBValue(oClientInfo, "MainTypeID", "tsWorkflowActionTypes", "TypeID=" + lActionType, 0, PublicEnums.wfEnumDataSources.Auto))
+            switch (DataMethods.glGetDBValue(oClientInfo, "MainTypeID", "tsWorkflowActionTypes", "TypeID=" + lActionType, 0, PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 case 0:	//Task
                     bReturn = mbExecuteActionTask(oClientInfo, lActionType, lRuleID, sActionParams, oDynParams);
@@ -170,7 +170,7 @@ namespace dorrador.Sys.Workflow
             
             // An unknown parameter type leaves all type flags false, so every operator then yields
             // false.
-            switch (DataMethods.glGetDBValue(oClientInfo, "ParamType", "tsWorkflowEventParams", sWhere, 0, PublicEnums.wfEnumDataSources.Auto))
+            switch (DataMethods.glGetDBValue(oClientInfo, "ParamType", "tsWorkflowEventParams", sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 case 1: //Long
                     bIsLong=true;
@@ -321,7 +321,7 @@ namespace dorrador.Sys.Workflow
             sSql = sSql.gsClauseAnd("TaskType=" + oDynTask.get_lProp("TaskType", 0));
             sSql = sSql.gsClauseAnd("TaskCommand=" + oDynTask.get_sProp("TaskCommand", "").gs2Sql());
 
-            if (DataMethods.gbDBExists(oClientInfo, "TaskID", "tsTasks", sSql, PublicEnums.wfEnumDataSources.Cache))
+            if (DataMethods.gbDBExists(oClientInfo, "TaskID", "tsTasks", sSql, PublicEnums.wfEnumDataSources.wfDataSourceData))
                 return true;
 
             // The record ID is taken before the insert; an ID is consumed even if the insert
@@ -331,7 +331,7 @@ namespace dorrador.Sys.Workflow
 
             // The 1=2 filter returns no rows and only supplies the column layout used to build the
             // insert.
-            rsTask = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsTasks", "1=2", "", "", PublicEnums.wfEnumDataSources.Cache);
+            rsTask = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsTasks", "1=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oDynTask, rsTask, "", ref sFields, ref sValues);
             sSql = "INSERT INTO tsTasks(" + sFields + ") VALUES(" + sValues + ")";
@@ -457,7 +457,7 @@ namespace dorrador.Sys.Workflow
                     , "tdWorkflowRuleProcessings"
                     , "RuleID=" + lRuleID + " AND " +
                     "EntityID=" + lEntityID + " AND " +
-                    "RecordID=" + lEntityRecordID, PublicEnums.wfEnumDataSources.Cache);
+                    "RecordID=" + lEntityRecordID, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (bApointmentExists)
                 {
                     // The task lookup matches by command only, so any task for this order counts,
@@ -572,7 +572,7 @@ namespace dorrador.Sys.Workflow
                 , "tdWorkflowRuleProcessings"
                 , "RuleID=" + lRuleID + " AND " +
                 "EntityID=" + lEntityID + " AND " +
-                "RecordID=" + lEntityRecordID, PublicEnums.wfEnumDataSources.Cache))
+                "RecordID=" + lEntityRecordID, PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 lExistentTaskID = DataMethods.glGetDBValue(oClientInfo, "TaskID", "tsTasks", "TaskCommand=" + sTaskCommand.gs2Sql());
                 if (lExistentTaskID == 0)
@@ -765,7 +765,7 @@ namespace dorrador.Sys.Workflow
                     , "ProcessingID"
                     , "tdWorkflowRuleProcessings"
                     , sWhere
-                    , PublicEnums.wfEnumDataSources.Cache);
+                    , PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (bMailWasSentBefore)
                     return true;
             }

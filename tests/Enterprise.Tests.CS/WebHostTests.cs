@@ -7,23 +7,47 @@ using System.Text;
 using System.Threading;
 using Xunit;
 
-// web/host: a page run by ASP.NET through the host gets method, query, form body and cookies, and its cookie comes back.
+// web/host runs pages of a temporary folder under ASP.NET; requests go through HttpWebRequest on 127.0.0.1.
 public class WebHostTests
 {
     [Fact]
     public void HostPassesRequestToPageAndBack()
     {
+        RunHost("<%@ Page Language=\"C#\" %><% Response.Cookies[\"back\"].Value = \"b1\"; %>"
+            + "<%= Request.HttpMethod %>|<%= Request.QueryString[\"q\"] %>|<%= Request.Form[\"f\"] %>|<%= Request.Cookies[\"c\"].Value %>",
+            "?q=qv", "f=fv", (answer, cookies, uri) =>
+            {
+                Assert.Equal("POST|qv|fv|cv", answer);
+                Assert.Equal("b1", cookies.GetCookies(uri)["back"].Value);
+            });
+    }
+
+    [Fact]
+    public void LoginRefusesWithoutLicence()
+    {
+        string web = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web");
+        RunHost(File.ReadAllText(Path.Combine(web, "Login.aspx")), "", "User=Admin&Pwd=x", (answer, cookies, uri) =>
+        {
+            Assert.Contains("Lizenznummer", answer);
+            Assert.DoesNotContain("ClientID=", answer);
+        });
+    }
+
+    // Starts the host on a free port against a folder with the page and the test's assemblies in bin.
+    static void RunHost(string page, string query, string form, Action<string, CookieContainer, Uri> check)
+    {
         string root = Path.Combine(Path.GetTempPath(), "webhost" + Guid.NewGuid().ToString("N"));
-        string host = Path.Combine(root, "bin", "host.exe");
         Directory.CreateDirectory(Path.Combine(root, "bin"));
+        foreach (string f in Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "dorrador.*.dll"))
+            File.Copy(f, Path.Combine(root, "bin", Path.GetFileName(f)));
+        string host = Path.Combine(root, "bin", "host.exe");
         File.Copy(typeof(WebHost.Program).Assembly.Location, host);
-        File.WriteAllText(Path.Combine(root, "echo.aspx"), "<%@ Page Language=\"C#\" %><% Response.Cookies[\"back\"].Value = \"b1\"; %>"
-            + "<%= Request.HttpMethod %>|<%= Request.QueryString[\"q\"] %>|<%= Request.Form[\"f\"] %>|<%= Request.Cookies[\"c\"].Value %>");
+        File.WriteAllText(Path.Combine(root, "page.aspx"), page);
         var free = new TcpListener(IPAddress.Loopback, 0);
         free.Start();
         int port = ((IPEndPoint)free.LocalEndpoint).Port;
         free.Stop();
-        var uri = new Uri("http://127.0.0.1:" + port + "/echo.aspx?q=qv");
+        var uri = new Uri("http://127.0.0.1:" + port + "/page.aspx" + query);
         var cookies = new CookieContainer();
         cookies.Add(new Cookie("c", "cv", "/", "127.0.0.1"));
         var proc = Process.Start(new ProcessStartInfo("mono", $"\"{host}\" --port {port} --root \"{root}\"") { UseShellExecute = false });
@@ -31,10 +55,9 @@ public class WebHostTests
         {
             string answer = null;
             for (var until = DateTime.Now.AddSeconds(60); answer == null; Thread.Sleep(300))
-                try { answer = Post(uri, cookies, "f=fv"); }
-                catch (WebException) when (DateTime.Now < until) { }
-            Assert.Equal("POST|qv|fv|cv", answer);
-            Assert.Equal("b1", cookies.GetCookies(uri)["back"].Value);
+                try { answer = Post(uri, cookies, form); }
+                catch (WebException ex) when (ex.Response == null && DateTime.Now < until) { }
+            check(answer, cookies, uri);
         }
         finally
         {

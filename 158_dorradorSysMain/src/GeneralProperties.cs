@@ -1,0 +1,126 @@
+using dorrador.Sys.Data;
+using dorrador.Sys.Tools;
+
+namespace dorrador.Sys.Main
+{
+    /// <summary>
+    /// Program options kept in tdGeneralProperties (PropertyName, DivisionNr, FiscalYear,
+    /// PropertyValue, PropertyMemo): one row per name, division (0 = all) and fiscal year (0 = all).
+    /// </summary>
+    public class GeneralProperties
+    {
+        private const string msTable = "tdGeneralProperties";
+
+        private static QueryParams moKey(string sName, int lDivision, int lYear)
+        {
+            QueryParams oParams = new QueryParams("PropertyName", sName);
+            oParams.AddParam("DivisionNr", lDivision);
+            oParams.AddParam("FiscalYear", lYear);
+            return oParams;
+        }
+
+        private const string msKeyClause = "PropertyName=@PropertyName AND DivisionNr=@DivisionNr AND FiscalYear=@FiscalYear";
+
+        public static object gvntGetGeneralProperty(ClientInfo oClientInfo, string sName, object vntDefault = null, int lDivision = 0, int lYear = 0)
+        {
+            return DataMethods.gvntGetDBValuePQ(oClientInfo, "PropertyValue", msTable, msKeyClause, moKey(sName, lDivision, lYear), vntDefault);
+        }
+
+        public static string gsGetGeneralProperty(ClientInfo oClientInfo, string sName, string sDefault = "", int lDivision = 0, int lYear = 0)
+        {
+            return DataTypeFunctions.gsCStr(gvntGetGeneralProperty(oClientInfo, sName, sDefault ?? "", lDivision, lYear));
+        }
+
+        public static int glGetGeneralProperty(ClientInfo oClientInfo, string sName, int? lDefault = null, int lDivision = 0, int lYear = 0)
+        {
+            return DataTypeFunctions.glCInt(gvntGetGeneralProperty(oClientInfo, sName, lDefault ?? 0, lDivision, lYear));
+        }
+
+        public static bool gbGetGeneralProperty(ClientInfo oClientInfo, string sName, bool bDefault = false, int lDivision = 0, int lYear = 0)
+        {
+            return DataTypeFunctions.gbCBool(gvntGetGeneralProperty(oClientInfo, sName, bDefault, lDivision, lYear));
+        }
+
+        /// <summary>
+        /// The value of the division; where the division has no row, the value for all divisions.
+        /// </summary>
+        public static string gsGetGeneralPropertyDefault(ClientInfo oClientInfo, string sName, string sDefault, int lDivision)
+        {
+            object vntValue = gvntGetGeneralProperty(oClientInfo, sName, null, lDivision, 0);
+            if (vntValue == null && lDivision != 0) vntValue = gvntGetGeneralProperty(oClientInfo, sName, null, 0, 0);
+            return vntValue == null ? sDefault : DataTypeFunctions.gsCStr(vntValue);
+        }
+
+        /// <summary>
+        /// Read once per session (division and year 0), then served from the session cache.
+        /// </summary>
+        private static object mvntGetCache(ClientInfo oClientInfo, string sName, object vntDefault)
+        {
+            if (oClientInfo.oSessionCache.gbExistsValue("GeneralProperties", "Value", sName))
+                return oClientInfo.oSessionCache.gvntGetValue("GeneralProperties", "Value", sName, vntDefault);
+            object vntValue = gvntGetGeneralProperty(oClientInfo, sName, vntDefault);
+            oClientInfo.oSessionCache.gbSetValue("GeneralProperties", "Value", sName, vntValue);
+            return vntValue;
+        }
+
+        public static bool gbGetGeneralPropertyCache(ClientInfo oClientInfo, string sName, bool bDefault = false)
+        {
+            return DataTypeFunctions.gbCBool(mvntGetCache(oClientInfo, sName, bDefault));
+        }
+
+        public static int glGetGeneralPropertyCache(ClientInfo oClientInfo, string sName, int lDefault = 0)
+        {
+            return DataTypeFunctions.glCInt(mvntGetCache(oClientInfo, sName, lDefault));
+        }
+
+        public static string gsGetGeneralPropertyCache(ClientInfo oClientInfo, string sName, string sDefault = "")
+        {
+            return DataTypeFunctions.gsCStr(mvntGetCache(oClientInfo, sName, sDefault));
+        }
+
+        /// <summary>
+        /// Writes the value, inserting the row when there is none, and drops the session copy.
+        /// </summary>
+        public static bool gbSetGeneralProperty(ClientInfo oClientInfo, string sName, object vntValue, int lDivision = 0, int lYear = 0)
+        {
+            return mbSet(oClientInfo, sName, "PropertyValue", DataTypeFunctions.gsCStr(vntValue), lDivision, lYear);
+        }
+
+        public static bool gbClearGeneralProperty(ClientInfo oClientInfo, string sName, int lDivision = 0, int lYear = 0)
+        {
+            oClientInfo.oSessionCache.gbClearValue("GeneralProperties", "Value", sName);
+            return DataMethods2.glDBDeletePQ(oClientInfo, msTable, msKeyClause, moKey(sName, lDivision, lYear)) >= 0;
+        }
+
+        public static string gsGetGeneralPropertyMemo(ClientInfo oClientInfo, string sName, string sDefault = "")
+        {
+            return DataMethods.gsGetDBValuePQ(oClientInfo, "PropertyMemo", msTable, msKeyClause, moKey(sName, 0, 0), sDefault);
+        }
+
+        public static bool gbSetGeneralPropertyMemo(ClientInfo oClientInfo, string sName, string sText)
+        {
+            return mbSet(oClientInfo, sName, "PropertyMemo", sText, 0, 0);
+        }
+
+        /// <summary>
+        /// A constant of the program (e.g. "PeriodNames", the month names separated by ";") from
+        /// tsSysConstants.
+        /// </summary>
+        public static object gvntGetSysConstant(ClientInfo oClientInfo, string sName, object vntDefault)
+        {
+            return DataMethods.gvntGetDBValuePQ(oClientInfo, "ConstantValue", "tsSysConstants", "ConstantName=@ConstantName",
+                new QueryParams("ConstantName", sName), vntDefault, PublicEnums.wfEnumDataSources.wfDataSourceSystem);
+        }
+
+        private static bool mbSet(ClientInfo oClientInfo, string sName, string sColumn, string sValue, int lDivision, int lYear)
+        {
+            oClientInfo.oSessionCache.gbClearValue("GeneralProperties", "Value", sName);
+            QueryParams oParams = moKey(sName, lDivision, lYear);
+            oParams.AddParam("Value", sValue ?? "");
+            if (DataMethods.gbDBExistsPQ(oClientInfo, "PropertyName", msTable, msKeyClause, oParams))
+                return DataMethods2.glDBUpdatePQ(oClientInfo, msTable, sColumn + "=@Value", msKeyClause, oParams) == 1;
+            return DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO " + msTable + "(PropertyName,DivisionNr,FiscalYear," + sColumn +
+                ") VALUES(@PropertyName,@DivisionNr,@FiscalYear,@Value)", oParams) == 1;
+        }
+    }
+}

@@ -1,0 +1,39 @@
+#!/usr/bin/env bash
+# Prepares the database for a run or CI (as root, on Debian with postgresql installed): starts
+# PostgreSQL, creates the role and the database "enterprise" anew, loads db/schema.sql, and
+# writes the settings that RegistryFunctions reads (LocalMachine\Software\dorrador\3.0\Options)
+# into Mono's registry store, pointing at PostgreSQL on 127.0.0.1 through the SQL Server
+# stand-in ("pgsql:" in the server name). Safe to run again: it starts from a clean state.
+set -euo pipefail
+cd "$(dirname "$0")"
+name=enterprise   # database, role and password
+
+ver=$(ls /usr/lib/postgresql | sort -V | tail -1)
+pg_lsclusters -h | grep -q "^$ver main " || pg_createcluster "$ver" main >/dev/null
+pg_lsclusters -h | grep -q "^$ver main .* online" || pg_ctlcluster "$ver" main start
+for _ in $(seq 30); do pg_isready -q -h 127.0.0.1 && break; sleep 1; done
+
+as_postgres() { PGOPTIONS='-c client_min_messages=warning' runuser -u postgres -- psql -q -v ON_ERROR_STOP=1 -c "$1"; }
+as_postgres "DROP DATABASE IF EXISTS $name WITH (FORCE)"
+as_postgres "DROP ROLE IF EXISTS $name"
+as_postgres "CREATE ROLE $name LOGIN PASSWORD '$name'"
+as_postgres "CREATE DATABASE $name OWNER $name"
+PGPASSWORD=$name psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U $name -d $name -f schema.sql >/dev/null
+
+# The program keeps SysUser and SysPwd in its own encoding (StringFunctions.gsEncryptString:
+# each character's code plus 255, followed by "O").
+encode() { local s=$1 i; for ((i = 0; i < ${#s}; i++)); do printf '%dO' $(($(printf '%d' "'${s:i:1}") + 255)); done; }
+reg="${MONO_REGISTRY_PATH:-/etc/mono/registry}/LocalMachine/software/dorrador/3.0/options"
+mkdir -p "$reg"
+cat > "$reg/values.xml" <<EOF
+<values>
+<value name="SysDBServer" type="string">pgsql:127.0.0.1</value>
+<value name="SysDBName" type="string">$name</value>
+<value name="GlobalDBServer" type="string">pgsql:127.0.0.1</value>
+<value name="GlobalDBName" type="string">$name</value>
+<value name="SysUser" type="string">$(encode $name)</value>
+<value name="SysPwd" type="string">$(encode $name)</value>
+<value name="MaxPoolSize" type="int">50</value>
+</values>
+EOF
+echo "db/setup.sh: PostgreSQL $ver on 127.0.0.1, database '$name' loaded, settings in $reg"
