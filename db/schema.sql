@@ -9,6 +9,12 @@
 -- covers + between two string columns or parameters.
 CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
 
+-- T-SQL's catalogue as the code asks it whether a table has a column (DataTools.gbExistDBField,
+-- DBConnection.GetDBVersion): OBJECT_ID and syscolumns, names compared without case.
+CREATE COLLATION nocase (PROVIDER = icu, LOCALE = 'und-u-ks-level2', DETERMINISTIC = false);
+CREATE FUNCTION object_id(sName text) RETURNS oid LANGUAGE sql STABLE AS $$ SELECT to_regclass(sName)::oid $$;
+CREATE VIEW syscolumns AS SELECT attrelid AS id, attname::text COLLATE nocase AS name FROM pg_attribute WHERE attnum > 0 AND NOT attisdropped;
+
 -- ---------------------------------------------------------------------------------------------
 -- 157 License, 004 ClientLogin / ClientInfo / ClientValues / UserPwd / RecordID / DataTools
 -- ---------------------------------------------------------------------------------------------
@@ -268,6 +274,34 @@ CREATE TABLE tdDocumentVersions (
 CREATE TABLE tdDocumentReferences (ReferenceID integer, DocumentID integer, TypeID integer, PRIMARY KEY (ReferenceID, DocumentID, TypeID));
 
 -- ---------------------------------------------------------------------------------------------
+-- 150 Stock.StockLock: stock locks (header, warehouse, product and product-group rows) and the
+-- warehouse and product master data that setting and testing a lock reads
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE tdStockLockInfo (StockLockID integer PRIMARY KEY, LockReference integer, LockType varchar(50), MovementExclusion varchar(255));
+CREATE TABLE tdStockLockWarehouse (StockLockID integer, WarehouseID integer, PRIMARY KEY (StockLockID, WarehouseID));
+CREATE TABLE tdStockLockProduct (StockLockID integer, ProductID integer, PRIMARY KEY (StockLockID, ProductID));
+CREATE TABLE tdStockLockProductGroup (StockLockID integer, ProductGroup varchar(100), PRIMARY KEY (StockLockID, ProductGroup));
+
+CREATE TABLE tdWarehouses (
+  WarehouseID    integer PRIMARY KEY,
+  WarehouseDesc  varchar(100),
+  WarehouseGroup varchar(100),
+  ParentID       integer NOT NULL DEFAULT 0,
+  MainParentID   integer
+);
+CREATE TABLE tdWarehouseGroups (WarehouseGroupName varchar(100) PRIMARY KEY, WarehouseGroupTree varchar(255));
+CREATE TABLE tdWarehouseDivisions (WarehouseID integer, DivisionID integer, PRIMARY KEY (WarehouseID, DivisionID));
+
+CREATE TABLE tdProducts (
+  ProductID      integer PRIMARY KEY,
+  ProductNumber  varchar(100),
+  ProductGroup   varchar(100),
+  MainSupplier   integer NOT NULL DEFAULT 0,
+  ManufacturerID integer NOT NULL DEFAULT 0
+);
+CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255));
+
+-- ---------------------------------------------------------------------------------------------
 -- Rows: the database, its administrator and one client session as a successful login leaves
 -- them (License.gbCreateClientInfo and gbSetClientInfoDatabase build the packed ClientInfo:
 -- tab-separated system, data and global connections, division, booking date, period, user,
@@ -284,3 +318,133 @@ INSERT INTO tsClients (ClientID, FirstAccess, LastAccess, UserInitials, ClientIn
 SELECT 'wf00000000-0000-0000-0000-000000000001', LOCALTIMESTAMP, LOCALTIMESTAMP, 'ADM',
        concat_ws(chr(9), c, c, c, '1', '', '0', 'ADM', 'DE', '2', '0', '70', '', '')
 FROM (SELECT 'Provider=SQLOLEDB;Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise' AS c) s;
+
+-- ---------------------------------------------------------------------------------------------
+-- 015 BusinessTasks.Base.BaseAccounting: currency rates, tax matrix, product tax codes, EU
+-- thresholds and accounting-transfer settings (tdGeneralProperties above)
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE tdCurrencyRates (
+  CurrUnit          varchar(10),
+  FinancialPeriod   integer,
+  CurrRate          numeric(19,8) NOT NULL DEFAULT 0,
+  CurrRateDirection smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (CurrUnit, FinancialPeriod)
+);
+CREATE TABLE tdTaxMatrix (
+  TaxProduct         integer,
+  TaxBusinessPartner integer,
+  SalesTax           smallint,
+  TaxGroup           integer,
+  TaxGroupThreshold  integer,
+  PRIMARY KEY (TaxProduct, TaxBusinessPartner, SalesTax)
+);
+CREATE TABLE tdProductTaxes (EUCountry varchar(10), ProductID integer, TaxID integer, PRIMARY KEY (EUCountry, ProductID));
+CREATE TABLE tdTaxEUThresholds (EUCountry varchar(10), TaxYear integer, ThresholdExeeded smallint NOT NULL DEFAULT 0, PRIMARY KEY (EUCountry, TaxYear));
+CREATE TABLE tdTransferAccountingSettings (DivisionNr integer, Setting varchar(100), SettingValue varchar(255), PRIMARY KEY (DivisionNr, Setting));
+CREATE TABLE tdTransferAccountingApps (AppID integer PRIMARY KEY, AppComponent varchar(100));
+
+-- ---------------------------------------------------------------------------------------------
+-- 049 Sys.DataViews, 012 FrontendSystem.DataView: data-view definitions (tables, references,
+-- fields, clause dialogs), the users' data views built on them, and the system event that runs
+-- a view (DataViewData/Common after: GeneralSource, reached as an ISysEvents2 handler)
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE tsDataViewTables (
+  DataViewName       varchar(100) PRIMARY KEY,
+  DataViewDesc       varchar(255),
+  TableName          varchar(255),
+  DivisionDependency smallint NOT NULL DEFAULT 0,
+  PrimaryKeyName     varchar(100),
+  PrimaryKeyType     integer NOT NULL DEFAULT 0,
+  DefaultClause      text,
+  Edition            varchar(255),
+  EntityID           integer NOT NULL DEFAULT 0,
+  EntityPermissions  smallint NOT NULL DEFAULT 0,
+  CMSPermissions     smallint NOT NULL DEFAULT 0,
+  LanguageField      varchar(100),
+  PartnerID          varchar(50),
+  ModuleID           varchar(50)
+);
+CREATE TABLE tsDataViewReferences (
+  DataViewName      varchar(100),
+  ReferenceViewName varchar(100),
+  ReferenceSource   varchar(100),
+  ReferenceTarget   varchar(100),
+  AdditionalClause  text,
+  SpecialClause     text,
+  PRIMARY KEY (DataViewName, ReferenceViewName)
+);
+CREATE TABLE tsDataViewFields (
+  DataViewName      varchar(100),
+  FieldName         varchar(100),
+  FieldDesc         varchar(255),
+  FieldType         integer NOT NULL DEFAULT 0,
+  CustomField       smallint NOT NULL DEFAULT 0,
+  Edition           varchar(255),
+  Category          varchar(255),
+  TranslateMode     integer NOT NULL DEFAULT 0,
+  TranslationParams varchar(255),
+  FieldMode         integer NOT NULL DEFAULT 0,
+  SortType          integer NOT NULL DEFAULT 0,
+  CustomDataField   varchar(100),
+  EntityIDDesc      integer NOT NULL DEFAULT 0,
+  FieldEntityID     integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (DataViewName, FieldName)
+);
+CREATE TABLE tsUserDataViewFields (
+  DataViewName      varchar(100),
+  FieldName         varchar(100),
+  FieldDesc         varchar(255),
+  FieldType         integer NOT NULL DEFAULT 0,
+  CustomField       smallint NOT NULL DEFAULT 0,
+  TranslateMode     integer NOT NULL DEFAULT 0,
+  TranslationParams varchar(255),
+  FieldMode         integer NOT NULL DEFAULT 0,
+  SortType          integer NOT NULL DEFAULT 0,
+  CustomDataField   varchar(100),
+  EntityIDDesc      integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (DataViewName, FieldName)
+);
+CREATE TABLE tsDataViewFieldRelations (DataViewName varchar(100), FieldName varchar(100), NeededFieldName varchar(100), PRIMARY KEY (DataViewName, FieldName, NeededFieldName));
+CREATE TABLE tsUserDataViewFieldRelations (DataViewName varchar(100), FieldName varchar(100), NeededFieldName varchar(100), PRIMARY KEY (DataViewName, FieldName, NeededFieldName));
+CREATE TABLE tsDataViewClauses (
+  DataViewName  varchar(100),
+  FieldName     varchar(100),
+  DialogType    integer NOT NULL DEFAULT 0,
+  ReferenceSrc  varchar(255),
+  ReferenceData varchar(255),
+  FieldClause   text,
+  PRIMARY KEY (DataViewName, FieldName)
+);
+CREATE TABLE tsDataViewDeleteUnused (TableName varchar(100), FieldName varchar(100), PRIMARY KEY (TableName, FieldName));
+
+CREATE TABLE tsUserDataViews (
+  UserDataViewID   integer PRIMARY KEY,
+  UserDataViewDesc varchar(255),
+  OrderField       varchar(150),
+  DataViewState    integer NOT NULL DEFAULT 0,
+  AdditionalClause text
+);
+CREATE TABLE tsUserDataViewTables (UserDataViewID integer, DataViewName varchar(100), PRIMARY KEY (UserDataViewID, DataViewName));
+CREATE TABLE tsUserDataViewReferences (
+  UserDataViewID    integer,
+  DataViewName      varchar(100),
+  ReferenceViewName varchar(100),
+  JoinType          integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (UserDataViewID, DataViewName, ReferenceViewName)
+);
+CREATE TABLE tsUserDataViewFieldUsage (UserDataViewID integer, DataViewName varchar(100), FieldName varchar(100), PRIMARY KEY (UserDataViewID, DataViewName, FieldName));
+CREATE TABLE tsUserDataViewClauses (
+  UserDataViewClauseID integer PRIMARY KEY,
+  UserDataViewID       integer,
+  DataViewName         varchar(100),
+  FieldName            varchar(100),
+  ClauseType           integer NOT NULL DEFAULT 0,
+  CompareType          integer NOT NULL DEFAULT 0,
+  CompareValue         varchar(255),
+  CompareValue2        varchar(255),
+  AllowNull            smallint NOT NULL DEFAULT 0,
+  ClauseOR             smallint NOT NULL DEFAULT 0
+);
+
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
+VALUES ('DataViewData', 'Common', 2, 1, 4, 'dorrador.Sys.DataViews', 'dorrador.Sys.DataViews.GeneralSource');

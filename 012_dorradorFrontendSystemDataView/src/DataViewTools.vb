@@ -873,7 +873,7 @@ Public Class DataViewTools
     End Try
   End Function
 
-  Public Shared Function bDeleteUnused(oClientInfo As Sys.Data.ClientInfo, ByRef sMsg As String) As Boolean
+  Public Shared Function bDeleteUnused(oClientInfo As Sys.Data.ClientInfo, Optional ByRef sMsg As String = "") As Boolean
     Dim oRs As Data.Recordset
     Dim oRsDel As Data.Recordset
     Dim bHasRef As Boolean

@@ -2,8 +2,6 @@ using System;
 using System.Xml.Serialization;
 using System.Collections.Generic;
 using dorrador.Sys.Data;
-using dorrador.Sys.Settings;
-using dorrador.Sys.Logging.StLogging;
 using dorrador.Sys.Tools;
 
 

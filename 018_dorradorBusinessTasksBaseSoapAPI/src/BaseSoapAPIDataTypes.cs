@@ -1,4 +1,4 @@
-namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes{using System;using System.Data;using System.Diagnostics;using System.Collections;using System.Collections.Generic;using dorrador.Sys.Data;using dorrador.Sys.Tools;using static dorrador.Sys.Tools.DataTypeFunctions;using static dorrador.Sys.CSystemProfile;using dorrador.Sys.Scripting;using m=dorrador.Sys.SystemFunctions;using Ms=dorrador.Sys.SystemFunctions;using dorrador.BusinessTasks.Base;using S=dorrador.Sys.CSystemVariables;using db=dorrador.BusinessTasks.Base.dorradorBO;using System.Xml;using dorrador.BusinessTasks.Base.SoapAPI.DataTypes;using System.ComponentModel;using System.Xml.Serialization;using PublicEnums=dorrador.BusinessTasks.Base.SystemFunctions.Public.GlobalConstants.Enums;
+namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes{using System;using System.Data;using System.Diagnostics;using System.Collections;using System.Collections.Generic;using dorrador.Sys.Data;using dorrador.Sys.Tools;using static dorrador.Sys.Tools.DataTypeFunctions;using dorrador.BusinessTasks.Base;using System.Xml;using dorrador.BusinessTasks.Base.SoapAPI.DataTypes;using System.ComponentModel;using System.Xml.Serialization;
 
 /// <summary>
 /// AdditionalProduct inherits every field from Product and adds relation, quantity, unit and extra
@@ -65,7 +65,7 @@ public class AdditionalProduct : dorrador.BusinessTasks.Base.SoapAPI.DataTypes.P
 /// BankData has no Specified flags, so all five strings are always serialized. A value that was
 /// never set goes out as an empty element, not as a missing one.
 /// </summary>
-public class BankData : dorrador.Sys.Data.TypedObject {
+public class BankData : TypedObject {
         public string Bank {
         get { return oDyn.get_sProp("Bank", ""); }
         set { oDyn.set_Prop("Bank", value); }
@@ -97,7 +97,7 @@ public class BankData : dorrador.Sys.Data.TypedObject {
 /// Charge mixes optional members, which have a Specified flag, with string members that are always
 /// written.
 /// </summary>
-public class Charge : dorrador.Sys.Data.TypedObject {
+public class Charge : TypedObject {
         public int ChargeID {
         get { return oDyn.get_lProp("ChargeID", 0); }
         set { oDyn.set_Prop("ChargeID", value); }
@@ -229,7 +229,7 @@ public class Charge : dorrador.Sys.Data.TypedObject {
 /// ChargeCondition repeats the Charge key names. A filter value stored under "ChargeID" here is
 /// read with the same key as on Charge.
 /// </summary>
-public class ChargeCondition : dorrador.Sys.Data.TypedObject {
+public class ChargeCondition : TypedObject {
         public int ChargeID {
         get { return oDyn.get_lProp("ChargeID", 0); }
         set { oDyn.set_Prop("ChargeID", value); }
@@ -283,7 +283,7 @@ public class ChargeCondition : dorrador.Sys.Data.TypedObject {
 /// PDF is an auto-property, unlike every other member here. Its bytes are not kept in oDyn, so
 /// nothing that reads or copies oDyn sees them.
 /// </summary>
-public class PurchaseOrderPDF : dorrador.Sys.Data.TypedObject {
+public class PurchaseOrderPDF : TypedObject {
         public byte[] PDF {
         get; set;
         }
@@ -295,7 +295,7 @@ public class PurchaseOrderPDF : dorrador.Sys.Data.TypedObject {
 /// in addition to the XML used for the service.
 /// </summary>
 [System.Serializable]
-public class Contact : dorrador.Sys.Data.TypedObject {
+public class Contact : TypedObject {
         public int ContactID {
         get { return oDyn.get_lProp("ContactID", 0); }
         set { oDyn.set_Prop("ContactID", value); }
@@ -583,7 +583,7 @@ public class Contact : dorrador.Sys.Data.TypedObject {
 /// ContactCondition is a search filter. The IDs and DateFrom carry Specified flags, while the name,
 /// email, phone and number strings are always sent and arrive as empty when unset.
 /// </summary>
-public class ContactCondition : dorrador.Sys.Data.TypedObject {
+public class ContactCondition : TypedObject {
         public int ContactID {
         get { return oDyn.get_lProp("ContactID", 0); }
         set { oDyn.set_Prop("ContactID", value); }
@@ -688,7 +688,7 @@ public class ContactCondition : dorrador.Sys.Data.TypedObject {
         
 }
 
-public class ContactTitle : dorrador.Sys.Data.TypedObject {
+public class ContactTitle : TypedObject {
         public string ContactTitleName {
         get { return oDyn.get_sProp("ContactTitleName", ""); }
         set { oDyn.set_Prop("ContactTitleName", value); }
@@ -704,7 +704,7 @@ public class ContactTitle : dorrador.Sys.Data.TypedObject {
 /// <summary>
 /// EntryID and AddonID have no Specified flags, so both are always serialized, with 0 when unset.
 /// </summary>
-public class HiringTimeAddOn : dorrador.Sys.Data.TypedObject {
+public class HiringTimeAddOn : TypedObject {
         public int EntryID {
         get { return oDyn.get_lProp("EntryID", 0); }
         set { oDyn.set_Prop("EntryID", value); }
@@ -758,7 +758,7 @@ public class HiringTimeAddOn : dorrador.Sys.Data.TypedObject {
 /// InventoryCondition filters only by warehouse. Leaving WarehouseID unset keeps it out of the
 /// request entirely, which is different from asking for warehouse 0.
 /// </summary>
-public class InventoryCondition : dorrador.Sys.Data.TypedObject {
+public class InventoryCondition : TypedObject {
         public int WarehouseID {
         get { return oDyn.get_lProp("WarehouseID", 0); }
         set { oDyn.set_Prop("WarehouseID", value); }
@@ -776,7 +776,7 @@ public class InventoryCondition : dorrador.Sys.Data.TypedObject {
 /// MarketingAttribute has no Specified flags, so InActive is always written, and written as false
 /// when unset.
 /// </summary>
-public class MarketingAttribute : dorrador.Sys.Data.TypedObject {
+public class MarketingAttribute : TypedObject {
         public string AttributeName {
         get { return oDyn.get_sProp("AttributeName", ""); }
         set { oDyn.set_Prop("AttributeName", value); }
@@ -798,7 +798,7 @@ public class MarketingAttribute : dorrador.Sys.Data.TypedObject {
 /// In the member condition, only AddressID is optional. MarketingGroup is always sent, as an empty
 /// string when unset.
 /// </summary>
-public class MarketingGroupMemberCondition : dorrador.Sys.Data.TypedObject {
+public class MarketingGroupMemberCondition : TypedObject {
         public string MarketingGroup {
         get { return oDyn.get_sProp("MarketingGroup", ""); }
         set { oDyn.set_Prop("MarketingGroup", value); }
@@ -821,7 +821,7 @@ public class MarketingGroupMemberCondition : dorrador.Sys.Data.TypedObject {
 /// MarketingGroupMember pairs a group name with an address. Both are always serialized, with "" and
 /// 0 as the defaults.
 /// </summary>
-public class MarketingGroupMember : dorrador.Sys.Data.TypedObject {
+public class MarketingGroupMember : TypedObject {
         public string MarketingGroup {
         get { return oDyn.get_sProp("MarketingGroup", ""); }
         set { oDyn.set_Prop("MarketingGroup", value); }
@@ -834,7 +834,7 @@ public class MarketingGroupMember : dorrador.Sys.Data.TypedObject {
         
 }
 
-public class MarketingGroup : dorrador.Sys.Data.TypedObject {
+public class MarketingGroup : TypedObject {
         public string MarketingGroupName {
         get { return oDyn.get_sProp("MarketingGroupName", ""); }
         set { oDyn.set_Prop("MarketingGroupName", value); }

@@ -1,5 +1,5 @@
 using System;
-using dorrador.BusinessTasks.Base.SoapAPI.PublicEnums;
+using static dorrador.BusinessTasks.Base.SoapAPI.DataTypes.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 {

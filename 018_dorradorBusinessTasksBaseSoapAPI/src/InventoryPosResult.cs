@@ -1,4 +1,4 @@
-using dorrador.BusinessTasks.Base.SoapAPI.PublicEnums;
+using static dorrador.BusinessTasks.Base.SoapAPI.DataTypes.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 {

@@ -1,7 +1,5 @@
 using System.Xml.Serialization;
 using dorrador.Sys.Data;
-using dorrador.Sys.Settings;
-using dorrador.Sys.Logging.StLogging;
 using dorrador.Sys.Tools;
 
 

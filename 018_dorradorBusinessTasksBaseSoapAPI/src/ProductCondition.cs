@@ -1,8 +1,6 @@
 using System;
 using System.Xml.Serialization;
 using dorrador.Sys.Data;
-using dorrador.Sys.Settings;
-using dorrador.Sys.Logging.StLogging;
 using dorrador.Sys.Tools;
 
 

@@ -1,8 +1,6 @@
 using System.Xml.Serialization;
 using System.Collections.Generic;
 using dorrador.Sys.Data;
-using dorrador.Sys.Settings;
-using dorrador.Sys.Logging.StLogging;
 using dorrador.Sys.Tools;
 
 

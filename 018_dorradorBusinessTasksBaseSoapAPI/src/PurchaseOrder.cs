@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Xml.Serialization;
-using dorrador.BusinessTasks.Base.SoapAPI.PublicEnums;
+using static dorrador.BusinessTasks.Base.SoapAPI.DataTypes.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 {

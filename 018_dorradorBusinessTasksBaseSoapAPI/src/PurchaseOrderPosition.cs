@@ -1,6 +1,6 @@
 using System;
 using System.Xml.Serialization;
-using dorrador.BusinessTasks.Base.SoapAPI.PublicEnums;
+using static dorrador.BusinessTasks.Base.SoapAPI.DataTypes.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 {

@@ -2,7 +2,6 @@ using System.Xml;
 using dorrador.Sys.Tools;
 using System;
 using System.Collections.Generic;
-using wfSysTools;
 namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 {
     /// <summary>

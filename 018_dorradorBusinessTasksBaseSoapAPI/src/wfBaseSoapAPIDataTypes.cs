@@ -1,9 +1,6 @@
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.Objects;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Communications;
 using dorrador.Sys;
-using dorrador.Attributes;
 using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Xml;

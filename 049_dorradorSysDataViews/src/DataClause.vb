@@ -49,7 +49,7 @@ Public Class DataClause
         Dim sAttributeName As String
 
         ' No stored clause with this ID means the function returns False.
-        oRs = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewClauses", "UserDataViewClauseID=" & lUserDataClauseID, "", "", enAUDataTypes.datEMApp)
+        oRs = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewClauses", "UserDataViewClauseID=" & lUserDataClauseID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
         If oRs.EOF Then
             oRs.Close()
             GoTo bInitUserClause_Exit
@@ -70,7 +70,7 @@ Public Class DataClause
         ' missing attribute, leaves lFieldType unchanged.
         If StringFunctions.Left(sFieldName, Len("UserAttributes")) = "UserAttributes" Then
             sAttributeName = StringFunctions.Mid(sFieldName, Len("UserAttributes") + 1)
-            Select Case glGetDBValue(oClientInfo, "AttributeType", "tdattributes", "AttributeName=" & gsStr2Sql(sAttributeName), -1, enAUDataTypes.datEMApp)
+            Select Case glGetDBValue(oClientInfo, "AttributeType", "tdattributes", "AttributeName=" & gsStr2Sql(sAttributeName), -1, PublicEnums.wfEnumDataSources.wfDataSourceData)
                 Case 0 ' one line text
                     lFieldType = 0 'text
                 Case 1 ' numeric (not more decimals)
@@ -92,10 +92,10 @@ Public Class DataClause
                                       "FieldType",
                                       "tsDataViewFields",
                                       "DataViewName=" & gsStr2Sql(sDataViewName) & " AND FieldName=" & gsStr2Sql(sFieldName),
-                                      0, enAUDataTypes.datEntityManager)
+                                      0, PublicEnums.wfEnumDataSources.wfDataSourceData)
         End If
 
-        oRs2 = grsGetDBRecordset(oClientInfo, "*", "tsDataViewClauses", "DataViewName=" & gsStr2Sql(sDataViewName) & " AND FieldName=" & gsStr2Sql(sFieldName), "", "", enAUDataTypes.datEntityManager)
+        oRs2 = grsGetDBRecordset(oClientInfo, "*", "tsDataViewClauses", "DataViewName=" & gsStr2Sql(sDataViewName) & " AND FieldName=" & gsStr2Sql(sFieldName), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
         If Not oRs2.EOF Then
             sFieldClause = oRs2.Fields("FieldClause").sValue
         End If
@@ -137,7 +137,7 @@ bInitUserClause_Exit:
             'get the xml
             oContainerNode = oXMLDoc.selectSingleNode("//DlgParams")
             'get the definition for this clause
-            oRs = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewClauses", "UserDataViewClauseID=" & lUserDataClauseID, "", "", enAUDataTypes.datEMApp)
+            oRs = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViewClauses", "UserDataViewClauseID=" & lUserDataClauseID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             If oRs.EOF Then
                 oRs.Close()
                 Exit Function
@@ -158,7 +158,7 @@ bInitUserClause_Exit:
             oRs2 = grsGetDBRecordset(oClientInfo, "*",
                          "tsDataViewClauses",
                          "DataViewName=" & gsStr2Sql(oRs.Fields("DataViewName").sValue) & " AND FieldName=" & gsStr2Sql(oRs.Fields("FieldName").sValue),
-                         "", "", enAUDataTypes.datEntityManager)
+                         "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             If Not oRs2.EOF Then
                 lClauseType = oRs2.Fields("DialogType").lValue
                 sFieldClause = oRs2.Fields("FieldClause").sValue
@@ -237,12 +237,12 @@ bInitUserClause_Exit:
             ' A missing checkbox node raises an error that is swallowed, leaving bAllowNull and
             ' lConcatMode unchanged.
             Try
-                Me.bAllowNull = gbCBool(oContainerNode.selectSingleNode("chkAllowNull_" & lUserDataClauseID).nodeValue)
+                Me.bAllowNull = DataTypeFunctions.gbCBool(oContainerNode.selectSingleNode("chkAllowNull_" & lUserDataClauseID).nodeValue)
             Catch ex As Exception
             End Try
 
             Try
-                If gbCBool(oContainerNode.selectSingleNode("chkClauseOR_" & lUserDataClauseID).nodeValue) Then Me.lConcatMode = 1
+                If DataTypeFunctions.gbCBool(oContainerNode.selectSingleNode("chkClauseOR_" & lUserDataClauseID).nodeValue) Then Me.lConcatMode = 1
             Catch ex As Exception
             End Try
 
@@ -253,7 +253,7 @@ bInitUserClause_Exit:
                               "FieldType",
                               "tsDataViewFields",
                               "DataViewName=" & gsStr2Sql(Me.sDataViewName) & " AND FieldName=" & gsStr2Sql(Me.sFieldName),
-                              0, enAUDataTypes.datEntityManager)
+                              0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             bInitVarUserClause = True
         Catch exExc As Exception
@@ -284,7 +284,7 @@ bInitUserClause_Exit:
 
         If StringFunctions.Left(sFieldName, Len("UserAttributes")) = "UserAttributes" Then
             sFieldName = StringFunctions.Mid(sFieldName, Len("UserAttributes") + 1)
-            lAttributeType = glGetDBValue(oClientInfo, "AttributeType", "tdattributes", "AttributeName=" & gsStr2Sql(sFieldName), -1, enAUDataTypes.datEMApp)
+            lAttributeType = glGetDBValue(oClientInfo, "AttributeType", "tdattributes", "AttributeName=" & gsStr2Sql(sFieldName), -1, PublicEnums.wfEnumDataSources.wfDataSourceData)
             Select Case lAttributeType
                 Case 0 ' one line text
                     lFieldType = 0 'text
@@ -313,13 +313,13 @@ bInitUserClause_Exit:
                     ' A non-numeric bound becomes 0 instead of dropping the range. Example: "abc"
                     ' to "10" gives >= 0 AND <= 10.
                     If IsNumeric(sCompareValue) Then
-                        sWhereValue = CStr(glCInt(sCompareValue))
+                        sWhereValue = CStr(DataTypeFunctions.glCInt(sCompareValue))
                     Else
                         sWhereValue = CStr(0)
                     End If
 
                     If IsNumeric(sCompareValue2) Then
-                        sWhereValue2 = CStr(glCInt(sCompareValue2))
+                        sWhereValue2 = CStr(DataTypeFunctions.glCInt(sCompareValue2))
                     Else
                         sWhereValue2 = CStr(0)
                     End If
@@ -366,7 +366,7 @@ bInitUserClause_Exit:
             oRS = grsGetDBRecordset(oClientInfo,
                                                  "TableName,PrimaryKeyName,EntityID",
                                                  "tsDataViewTables",
-                                                 "DataViewName=" & gsStr2Sql(sDataViewName), "", "", enAUDataTypes.datEntityManager)
+                                                 "DataViewName=" & gsStr2Sql(sDataViewName), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             If Not oRS.EOF Then
                 sTableName = oRS.Item("TableName").sValue
                 ' The key is qualified with the table. Example: "Orders" and "ID" give
@@ -486,7 +486,7 @@ bInitUserClause_Exit:
                                     "DataViewName" & sDataViewName, "<EMPTY>")
 
             If sTableName = "<EMPTY>" Then
-                sTableName = gsGetDBValue(oClientInfo, "TableName", "tsDataViewTables", "DataViewName=" & gsStr2Sql(sDataViewName), "", enAUDataTypes.datEntityManager)
+                sTableName = gsGetDBValue(oClientInfo, "TableName", "tsDataViewTables", "DataViewName=" & gsStr2Sql(sDataViewName), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
                 oClientInfo.oSessionCache.gbSetValue(
                                                 "Cache",
                                                 "DataView_TableName",
@@ -497,7 +497,7 @@ bInitUserClause_Exit:
             oRS = grsGetDBRecordset(oClientInfo,
                                                  "TableName,PrimaryKeyName,EntityID",
                                                  "tsDataViewTables",
-                                                 "DataViewName=" & gsStr2Sql(sDataViewName), "", "", enAUDataTypes.datEntityManager)
+                                                 "DataViewName=" & gsStr2Sql(sDataViewName), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
             If Not oRS.EOF Then
                 sTableName = oRS.Item("TableName").sValue
                 sPrimaryKeyName = sTableName & "." & oRS.Item("PrimaryKeyName").sValue

@@ -338,13 +338,13 @@ Public Class DataViewTools
             If sReturn <> "" Then sReturn = sReturn & ","  'Add comma
             If oDVField.bCustomField Then
                 Select Case oDVField.lFieldType
-                    Case wfEnumDataTypes.IFW_DataType_long
+                    Case wfEnumDataTypes.wfDataTypeInt
                         If oDVField.sCustomDataField = "" Then
                             sReturn = sReturn & " CONVERT(integer,0) AS "
                         Else
                             sReturn = sReturn & " CONVERT(integer," & oDVTable.sTableName & "." & oDVField.sCustomDataField & ") AS "
                         End If
-                    Case wfEnumDataTypes.IFW_DataType_Double
+                    Case wfEnumDataTypes.wfDataTypeNumber
                         If oDVField.sCustomDataField = "" Then
                             sReturn = sReturn & " CONVERT(money,0) AS "
                         Else

@@ -375,7 +375,7 @@ Public Class DataViewField
             Me.sFieldDesc = rsDB.Fields("AttributeDesc").sValue
             Me.lFieldType = rsDB.Fields("AttributeType").lValue
             ' Attribute types above wfTypeDate are treated as character fields.
-            If Me.lFieldType > wfEnumDataTypes.wfTypeDate Then Me.lFieldType = wfEnumDataTypes.wfTypeChar
+            If Me.lFieldType > wfEnumDataTypes.wfDataTypeDate Then Me.lFieldType = wfEnumDataTypes.wfDataTypeString
             Call rsDB.Close()
         Else
             Me.sFieldDesc = rsDB.Fields("FieldDesc").sValue
@@ -426,13 +426,13 @@ Public Class DataViewField
             Dim vntValue As Object
             vntValue = Nothing
             Select Case lFieldType
-                Case wfEnumDataTypes.wfTypeChar
+                Case wfEnumDataTypes.wfDataTypeString
                     vntValue = ""
-                Case wfEnumDataTypes.wfTypeInteger
+                Case wfEnumDataTypes.wfDataTypeInt
                     vntValue = CType(0, Int32)
-                Case wfEnumDataTypes.wfTypeNumber
+                Case wfEnumDataTypes.wfDataTypeNumber
                     vntValue = 0
-                Case wfEnumDataTypes.wfTypeDate
+                Case wfEnumDataTypes.wfDataTypeDate
                     vntValue = Date.MinValue
             End Select
             vntResetValue = vntValue
@@ -525,7 +525,7 @@ Public Class DataViewMethods
                     ' recordset at EOF.
                     .MoveFirst()
                     Do While Not .EOF
-                        .Fields(oDataViewField.sNameRecordSet).Value = gsGetEntityDesc(oClientInfo, oDataViewField.lEntityIDDesc, .Fields(oDataViewField.sNameRecordSet).sValue, 2)
+                        .Fields(oDataViewField.sNameRecordSet).Value = Entities.gsGetEntityDesc(oClientInfo, Entities.gsGetEntityName(oClientInfo, oDataViewField.lEntityIDDesc), .Fields(oDataViewField.sNameRecordSet).sValue, 2)
                         .MoveNext()
                     Loop
                 End With

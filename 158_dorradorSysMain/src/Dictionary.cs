@@ -4,8 +4,9 @@ using dorrador.Sys.Tools;
 namespace dorrador.Sys.Main
 {
     /// <summary>
-    /// Translation of the program's German terms (language "D") from the rows of tsDictionary
-    /// (Term, LanguageID, Category, Translation). A term without a row stays as it is.
+    /// Translation of the program's terms, written in its internal language (general property
+    /// "InternalLanguage", "D" by default), from the rows of tsDictionary (Term, LanguageID,
+    /// Category, Translation). A term without a row stays as it is.
     /// </summary>
     public class Dictionary
     {
@@ -27,14 +28,15 @@ namespace dorrador.Sys.Main
         {
             if (string.IsNullOrEmpty(sTerm)) return sTerm ?? "";
             if (string.IsNullOrEmpty(sLanguage)) sLanguage = oClientInfo.oClientProperties.sCurrentLanguage;
-            if (string.IsNullOrEmpty(sLanguage) || sLanguage == "D") return sTerm;
+            if (string.IsNullOrEmpty(sLanguage) || sLanguage == GeneralProperties.gsGetGeneralPropertyCache(oClientInfo, "InternalLanguage", "D"))
+                return sTerm;
 
             QueryParams oParams = new QueryParams("Term", sTerm);
             oParams.AddParam("LanguageID", sLanguage);
             oParams.AddParam("Category", sCategory ?? "");
             string sTranslation = DataMethods.gsGetDBValueCachePQ(oClientInfo, "Translation", "tsDictionary",
                 "Term=@Term AND LanguageID=@LanguageID AND (Category=@Category OR Category='')", oParams, "",
-                PublicEnums.wfEnumDataSources.wfDataSourceSystem);
+                Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem);
             if (string.IsNullOrEmpty(sTranslation)) return sTerm;
             return sTranslation;
         }
@@ -100,7 +102,7 @@ namespace dorrador.Sys.Main
                 sClause += " AND TableName=@TableName";
             }
             string sDesc = DataMethods.gsGetDBValueCachePQ(oClientInfo, "FieldDesc", "tsDBFieldDescriptions", sClause, oParams, "",
-                PublicEnums.wfEnumDataSources.wfDataSourceSystem);
+                Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem);
             if (string.IsNullOrEmpty(sDesc)) return sField;
             return gsTranslateUserLanguage(oClientInfo, sDesc, sLanguage);
         }

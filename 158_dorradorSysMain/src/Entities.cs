@@ -7,14 +7,14 @@ namespace dorrador.Sys.Main
     /// <summary>
     /// The program's entities (Customers, Products, SalesOrders ...) as tsEntities describes them:
     /// EntityID, EntityName, DBTableName, DBIndexField, DBIndexFieldType (0 and 3: text key),
-    /// DescriptionField, UniqueField.
+    /// DescriptionField, UniqueField, ExternalIndexField.
     /// </summary>
     public class Entities
     {
         private static Recordset mrsEntity(ClientInfo oClientInfo, string sClause, QueryParams oParams)
         {
             return DataMethods.grsGetDBRecordsetCachePQ(oClientInfo, "*", "tsEntities", sClause, oParams, "", "",
-                PublicEnums.wfEnumDataSources.wfDataSourceSystem);
+                Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem);
         }
 
         private static Recordset mrsEntity(ClientInfo oClientInfo, string sEntity)
@@ -85,19 +85,22 @@ namespace dorrador.Sys.Main
         public static bool gbAddressEntity(ClientInfo oClientInfo, string sEntity)
         {
             return DataMethods.gbDBExistsPQ(oClientInfo, "EntityName", "tsAddressEntities", "EntityName=@EntityName",
-                new QueryParams("EntityName", sEntity ?? ""), PublicEnums.wfEnumDataSources.wfDataSourceSystem);
+                new QueryParams("EntityName", sEntity ?? ""), Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem);
         }
 
         /// <summary>
-        /// Checks the entity's UniqueField: the value it gets in sXmlValues may not be held by
-        /// another record. sMsg tells the conflict.
+        /// Checks the entity's UniqueField (ExternalIndexField where none is set): the value it
+        /// gets in sXmlValues (node "txt" + field) may not be held by another record. sMsg tells
+        /// the conflict.
         /// </summary>
         public static bool gbCheckUnique(ClientInfo oClientInfo, string sEntity, string sRecordID, string sXmlValues, ref string sMsg)
         {
             Recordset rs = mrsEntity(oClientInfo, sEntity);
-            if (rs.EOF || string.IsNullOrEmpty(rs["UniqueField"].sValue)) return true;
+            if (rs.EOF) return true;
             string sField = rs["UniqueField"].sValue;
-            return gbCheckUniqueField(oClientInfo, sEntity, sRecordID, sField, XmlFunctions.gsGetXMLText(sXmlValues, sField, ""), ref sMsg);
+            if (string.IsNullOrEmpty(sField)) sField = rs["ExternalIndexField"].sValue;
+            if (string.IsNullOrEmpty(sField)) return true;
+            return gbCheckUniqueField(oClientInfo, sEntity, sRecordID, sField, XmlFunctions.gsGetXMLText(sXmlValues, "txt" + sField, ""), ref sMsg);
         }
 
         public static bool gbCheckUniqueField(ClientInfo oClientInfo, string sEntity, string sRecordID, string sField, object vntValue, ref string sMsg)
@@ -121,7 +124,7 @@ namespace dorrador.Sys.Main
         public static string gsMenutreeItemDesc(ClientInfo oClientInfo, string sItemID, string sLanguage, bool bPath)
         {
             Recordset rs = DataMethods.grsGetDBRecordsetCachePQ(oClientInfo, "ItemDescription,ItemParent", "tsMenuTree", "ItemID=@ItemID",
-                new QueryParams("ItemID", sItemID ?? ""), "", "", PublicEnums.wfEnumDataSources.wfDataSourceSystem);
+                new QueryParams("ItemID", sItemID ?? ""), "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem);
             if (rs.EOF) return "";
             string sDesc = Dictionary.gsTranslateUserLanguage(oClientInfo, rs["ItemDescription"].sValue, sLanguage);
             string sParent = rs["ItemParent"].sValue;

@@ -109,7 +109,7 @@ namespace dorrador.Sys.Main
         public static object gvntGetSysConstant(ClientInfo oClientInfo, string sName, object vntDefault)
         {
             return DataMethods.gvntGetDBValuePQ(oClientInfo, "ConstantValue", "tsSysConstants", "ConstantName=@ConstantName",
-                new QueryParams("ConstantName", sName), vntDefault, PublicEnums.wfEnumDataSources.wfDataSourceSystem);
+                new QueryParams("ConstantName", sName), vntDefault, Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem);
         }
 
         private static bool mbSet(ClientInfo oClientInfo, string sName, string sColumn, string sValue, int lDivision, int lYear)

@@ -14,7 +14,7 @@ namespace dorrador.Sys.Main
         {
             if (string.IsNullOrEmpty(sUserName)) sUserName = oClientInfo.oClientProperties.sCurrentUser;
             return DataMethods.gsGetDBValueCachePQ(oClientInfo, sField, "tsUsers", "UserInitials=@UserInitials",
-                new QueryParams("UserInitials", sUserName ?? ""), "", PublicEnums.wfEnumDataSources.wfDataSourceSystem);
+                new QueryParams("UserInitials", sUserName ?? ""), "", Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem);
         }
 
         public static string gsGetUserDesc(ClientInfo oClientInfo, string sUserName = "") => msUserValue(oClientInfo, "UserDesc", sUserName);

@@ -29,7 +29,7 @@ namespace dorrador.Sys.Permissions
 
                     // The switch for add-in permissions is read once per session; "0" means off,
                     // "-1" means on.
-                    sValue = oClientInfo.oSessionCache.gsGetValue("Permissions", "AddInModule", "Use");
+                    sValue = oClientInfo.oSessionCache.gsGetValue("Permissions", "AddInModule", "Use", "");
                     if (string.IsNullOrEmpty(sValue))
                     {
                         if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName='UseAddInPermissions'", 0, wfEnumDataSources.wfDataSourceData) == 0) sValue = "0"; else sValue = "-1";
@@ -44,7 +44,7 @@ namespace dorrador.Sys.Permissions
                     // The cache key includes the user name, so results for different users or for
                     // the default empty user never mix.
                     string sKey = "AddInModule-" + sPartnerID + "-" + sModuleID + "-" + sUserName;
-                    sValue = oClientInfo.oSessionCache.gsGetValue("Permissions", "AddInModulePerm", sKey);
+                    sValue = oClientInfo.oSessionCache.gsGetValue("Permissions", "AddInModulePerm", sKey, "");
                     if (sValue.bIsNotNullOrEmpty()) return DataTypeFunctions.gbCBool(sValue);
                     sObjectName = "AddInModule_" + sPartnerID + "_" + sModuleID;
 
@@ -78,13 +78,13 @@ namespace dorrador.Sys.Permissions
             string sValue;
             // Without a current database there is no tsAddInModules to consult, so only the
             // session flag AllowGlobalDB decides.
-            if (string.IsNullOrEmpty(oClientInfo.oClientProperties.sCurrentDatabase))
+            if (string.IsNullOrEmpty(oClientInfo.oClientProperties.get_sCurrentDatabase()))
             {
-                int lValue = oClientInfo.oSessionCache.glGetValue("Permissions", "AddInModules", "AllowGlobalDB");
+                int lValue = oClientInfo.oSessionCache.glGetValue("Permissions", "AddInModules", "AllowGlobalDB", 0);
                 return lValue != 0;
             }
 
-            sValue = oClientInfo.oSessionCache.gsGetValue("AddInModuleAvailable", sPartnerID, sModuleID);
+            sValue = oClientInfo.oSessionCache.gsGetValue("AddInModuleAvailable", sPartnerID, sModuleID, "");
             if (string.IsNullOrEmpty(sValue))
             {
                 // A missing row reads as 0 and makes the module unavailable; the licence is

@@ -103,7 +103,7 @@ namespace dorrador.Sys.Permissions
             else
             {
                 string sUserEdition;
-                sUserEdition = License.License.gsGetAppEdition(oClientInfo.sAppName, oClientInfo.oClientProperties.sCurrentDatabase);
+                sUserEdition = License.License.gsGetAppEdition(oClientInfo.sAppName, oClientInfo.oClientProperties.get_sCurrentDatabase());
                 return mbCheckEdition(oClientInfo, sEditionFlags, sUserEdition);
             }
         }
@@ -128,10 +128,10 @@ namespace dorrador.Sys.Permissions
                 sUserEdition = oCache.gsGetValue("Permissions", "Editions", "DBEdition", "$x$");
                 if (sUserEdition == "$x$")
                 {
-                    sUserEdition = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "Edition", "tsDatabases", "DatabaseName=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase), "", wfEnumDataSources.wfDataSourceData);
+                    sUserEdition = DataMethods.gsGetDBValueGlobalCache(oClientInfo, "Edition", "tsDatabases", "DatabaseName=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.get_sCurrentDatabase()), "", wfEnumDataSources.wfDataSourceData);
                     // When the database has no edition of its own, the application's licensed
                     // edition is used.
-                    if (string.IsNullOrEmpty(sUserEdition)) sUserEdition = License.License.gsGetAppEdition(oClientInfo.sAppName, oClientInfo.oClientProperties.sCurrentDatabase);
+                    if (string.IsNullOrEmpty(sUserEdition)) sUserEdition = License.License.gsGetAppEdition(oClientInfo.sAppName, oClientInfo.oClientProperties.get_sCurrentDatabase());
                     oCache.gbSetValue("Permissions", "Editions", "DBEdition", sUserEdition);
                 }
                 return mbCheckEdition(oClientInfo, sEditionFlags, sUserEdition);
@@ -156,7 +156,7 @@ namespace dorrador.Sys.Permissions
             if (string.IsNullOrEmpty(sCountry)) return true;
             if (sCountry == "*") return true;
             // Results are cached per uppercased list, as -1 or 0.
-            if (oClientInfo.oSessionCache.gbExistsValue("Editions", "CheckCountry", sCountry)) return DataTypeFunctions.gbCBool(oClientInfo.oSessionCache.glGetValue("Editions", "CheckCountry", sCountry));
+            if (oClientInfo.oSessionCache.gbExistsValue("Editions", "CheckCountry", sCountry)) return DataTypeFunctions.gbCBool(oClientInfo.oSessionCache.glGetValue("Editions", "CheckCountry", sCountry, 0));
 
             String sSystemCountry = DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='Country'  AND DivisionNr=0  AND FiscalYear=0", "", wfEnumDataSources.wfDataSourceData);
             // An unconfigured system country matches nothing, and that result is not cached.
@@ -210,7 +210,7 @@ namespace dorrador.Sys.Permissions
 
             // In SaaS mode, or when skipping is set, the first SAM entry alone decides the result;
             // all later entries are ignored.
-            if (SysOptions.bSaaS(oClientInfo.sAppName) || oClientInfo.oSessionCache.glGetValue("EditionCheck", "SAM", "Skip") == 1)
+            if (SysOptions.get_bSaaS(oClientInfo.sAppName) || oClientInfo.oSessionCache.glGetValue("EditionCheck", "SAM", "Skip", 0) == 1)
             {
                 bAllowed = false;
                 aEdition = StringFunctions.Split(sEditionFlags, ",");
@@ -273,7 +273,7 @@ namespace dorrador.Sys.Permissions
                     // "wfdata".
                     if (sEditionCheck == "ASP")
                     {
-                        bInhouse = SysOptions.bInhouse(oClientInfo.sAppName);
+                        bInhouse = SysOptions.get_bInhouse(oClientInfo.sAppName);
                         if (!bInhouse)
                         {
                             lEdition = DataTypeFunctions.glCInt(StringFunctions.Mid(StringFunctions.Trim(aEdition[lPos]), 4));
@@ -281,7 +281,7 @@ namespace dorrador.Sys.Permissions
                             else if ((lEdition & 1) != 0) bAllowed = true;
                             else if ((lEdition & 2) != 0)
                             {
-                                if (StringFunctions.LCase(StringFunctions.Left(oClientInfo.oClientProperties.sCurrentDatabase, 6)) == "wfdata") bAllowed = true;
+                                if (StringFunctions.LCase(StringFunctions.Left(oClientInfo.oClientProperties.get_sCurrentDatabase(), 6)) == "wfdata") bAllowed = true;
                             }
                             if (bAllowed) return bAllowed;
                         }
@@ -298,7 +298,7 @@ namespace dorrador.Sys.Permissions
                     }
                     if (sEditionCheck == "SAA")
                     {
-                        bSaaS = SysOptions.bSaaS(oClientInfo.sAppName);
+                        bSaaS = SysOptions.get_bSaaS(oClientInfo.sAppName);
                         if (bSaaS)
                         {
                             lEdition = DataTypeFunctions.glCInt(StringFunctions.Mid(StringFunctions.Trim(aEdition[lPos]), 4));
@@ -306,7 +306,7 @@ namespace dorrador.Sys.Permissions
                             else if ((lEdition & 1) != 0) bAllowed = true;
                             else if ((lEdition & 2) != 0)
                             {
-                                if (StringFunctions.LCase(StringFunctions.Left(oClientInfo.oClientProperties.sCurrentDatabase, 6)) == "wfdata") bAllowed = true;
+                                if (StringFunctions.LCase(StringFunctions.Left(oClientInfo.oClientProperties.get_sCurrentDatabase(), 6)) == "wfdata") bAllowed = true;
                             }
                             if (bAllowed) return bAllowed;
                         }

@@ -25,7 +25,7 @@ namespace dorrador.Sys.Permissions
         /// </summary>
         public static bool gbUseEntityPermissions(ClientInfo oClientInfo)
         {
-            var sTemp = oClientInfo.oSessionCache.gsGetValue("Permissions", "Permissions", "Use");
+            var sTemp = oClientInfo.oSessionCache.gsGetValue("Permissions", "Permissions", "Use", "");
             if (bIsNullOrEmpty(sTemp))
             {
                 if (glGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName='UsePermissions'", 0) == 0) { sTemp = "0"; }
@@ -66,7 +66,7 @@ namespace dorrador.Sys.Permissions
             string sUserInitLogin = Permissions.gsGetSimUser(oClientInfo);
             if (bIsNotNullOrEmpty(sUserInitLogin)) sUserName = sUserInitLogin;
             if (bIsNullOrEmpty(sUserName)) sUserName = oClientInfo.oClientProperties.sCurrentUser;
-            var sTemp = oClientInfo.oSessionCache.gsGetValue("Entity", "EntityID", sEntity);
+            var sTemp = oClientInfo.oSessionCache.gsGetValue("Entity", "EntityID", sEntity, "");
             if (bIsNullOrEmpty(sTemp)) { sTemp = gsGetDBValueGlobalCache(oClientInfo, "EntityID", "tsEntities", "EntityName=" + gsStr2Sql(sEntity), "", PublicEnums.wfEnumDataSources.wfDataSourceSystem); oClientInfo.oSessionCache.gbSetValue("Entity", "EntityID", sEntity, sTemp); }
             // Entity ID "0" or a non-numeric value gives no filter at all, not a filter that
             // blocks everything.
@@ -74,7 +74,7 @@ namespace dorrador.Sys.Permissions
             int lEntityID = glCInt(sTemp);
             if (lEntityID == 0) return "";
 
-            sTemp = oClientInfo.oSessionCache.gsGetValue("Entity", "EntityTable", sEntity);
+            sTemp = oClientInfo.oSessionCache.gsGetValue("Entity", "EntityTable", sEntity, "");
             if (bIsNullOrEmpty(sTemp)) { sTemp = gsGetDBValueGlobalCache(oClientInfo, "DBTableName", "tsEntities", "EntityName=" + gsStr2Sql(sEntity), "", PublicEnums.wfEnumDataSources.wfDataSourceSystem); oClientInfo.oSessionCache.gbSetValue("Entity", "EntityTable", sEntity, sTemp); }
             if (bIsNullOrEmpty(sTemp)) return "";
             sEntityTable = sTemp;
@@ -84,7 +84,7 @@ namespace dorrador.Sys.Permissions
             string sAutoPerField = "";
             // Auto permissions restrict the entity's representative field to the user's own
             // representative and all sub-representatives.
-            if (gbGetDBValue(oClientInfo, "UseAutoPermissions", "tsDatabaseUsers", "UserInitials=" + gs2Sql(sUserName)))
+            if (gbGetDBValue(oClientInfo, "UseAutoPermissions", "tsDatabaseUsers", "UserInitials=" + gsStr2Sql(sUserName)))
             {
                 sAutoPerField = gsGetDBValue(oClientInfo, "FieldName", "tsEntityPermissions", "ReferenceEntity='Representatives' AND EntityID=" + lEntityID, "", PublicEnums.wfEnumDataSources.wfDataSourceSystem);
                 if (bIsNotNullOrEmpty(sAutoPerField))
@@ -101,7 +101,7 @@ namespace dorrador.Sys.Permissions
                     var bNullAllowed = gbGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='AutoPermissions_NullAllowed'");
                     var lRepID = 0;
                     var sSubReps = "";
-                    lRepID = glGetDBValue(oClientInfo, "RepresentativeID", "tsDatabaseUsers", "UserInitials=" + gs2Sql(sUserName));
+                    lRepID = glGetDBValue(oClientInfo, "RepresentativeID", "tsDatabaseUsers", "UserInitials=" + gsStr2Sql(sUserName));
                     // A user with no representative gets no auto filter, so no auto restriction
                     // applies, not an empty result.
                     if (lRepID != 0)
@@ -132,12 +132,12 @@ namespace dorrador.Sys.Permissions
             }
             // Datensatz Rechte auswerten
             sUserClause = PermissionInfos.gsGetUserGroups(oClientInfo, sUserName, false, true);
-            sUserClause2 = "(UserName=" + gs2Sql(sUserName) + " AND UserType=0) ";
+            sUserClause2 = "(UserName=" + gsStr2Sql(sUserName) + " AND UserType=0) ";
             // Rules may be set per user (UserType=0) or per group (UserType=-1). Both kinds apply,
             // so a user rule and a group rule for the same field are ORed.
             if (bIsNotNullOrEmpty(sUserClause)) { sUserClause2 = "(" + sUserClause2 + " OR (UserName IN(" + sUserClause + ") AND UserType=-1) )"; }
 
-            sTemp = oClientInfo.oSessionCache.gsGetValue("Permissions", "Entity", "CheckFieldType");
+            sTemp = oClientInfo.oSessionCache.gsGetValue("Permissions", "Entity", "CheckFieldType", "");
             if (bIsNullOrEmpty(sTemp))
             {
                 sTemp = gbGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='EntityPermissionsCheckFieldType'").ToString();
@@ -191,7 +191,7 @@ namespace dorrador.Sys.Permissions
                 sFieldName = rs[0].sValue;
                 if (bIsNotNullOrEmpty(sItemUserClause)) sItemUserClause = sItemUserClause + " OR ";
                 // UserType is inserted as read from the row, without quoting.
-                sItemUserClause = sItemUserClause + " ( UserName=" + gs2Sql(rs[1].sValue) + " AND UserType=" + rs[2].sValue + ") ";
+                sItemUserClause = sItemUserClause + " ( UserName=" + gsStr2Sql(rs[1].sValue) + " AND UserType=" + rs[2].sValue + ") ";
 
                 rs.MoveNext();
             }
@@ -245,7 +245,7 @@ namespace dorrador.Sys.Permissions
 
                 sFieldName = rs[0].sValue;
                 if (bIsNotNullOrEmpty(sItemUserClause)) sItemUserClause = sItemUserClause + " OR ";
-                sItemUserClause = sItemUserClause + " ( UserName=" + gs2Sql(rs[1].sValue) + " AND UserType=" + rs[2].sValue + ") ";
+                sItemUserClause = sItemUserClause + " ( UserName=" + gsStr2Sql(rs[1].sValue) + " AND UserType=" + rs[2].sValue + ") ";
 
                 rs.MoveNext();
             }
@@ -355,14 +355,14 @@ namespace dorrador.Sys.Permissions
         private static string msGetEntityClause(ClientInfo oClientInfo, string sEntity, object vntRecordID, ref string sRetField, ref string sRetTable)
         {
             if (bIsNullOrEmpty(sEntity)) return "";
-            var rs = grsGetDBRecordsetGlobalCache(oClientInfo, "DBIndexField, DBIndexFieldType, DBTableName", "tsEntities", "EntityName=" + gs2Sql(sEntity), "", "", PublicEnums.wfEnumDataSources.wfDataSourceSystem);
+            var rs = grsGetDBRecordsetGlobalCache(oClientInfo, "DBIndexField, DBIndexFieldType, DBTableName", "tsEntities", "EntityName=" + gsStr2Sql(sEntity), "", "", PublicEnums.wfEnumDataSources.wfDataSourceSystem);
             if (rs.EOF) return "";
 
             sRetTable = rs["DBTableName"].sValue;
             sRetField = rs["DBIndexField"].sValue;
             string sAusgabe;
             string sTemp = rs["DBTableName"].sValue + ".";
-            if ((rs.Fields["DBIndexFieldType"].lValue == 0 || rs.Fields["DBIndexFieldType"].lValue == 3))
+            if ((rs["DBIndexFieldType"].lValue == 0 || rs["DBIndexFieldType"].lValue == 3))
                 sAusgabe = sTemp + rs["DBIndexField"].sValue + "=" + gsStr2Sql(Convert.ToString(vntRecordID));
             else
                 sAusgabe = sTemp + rs["DBIndexField"].sValue + "=" + msGetNumericSQLValue(vntRecordID);
@@ -421,7 +421,7 @@ namespace dorrador.Sys.Permissions
             if ((bCheckFieldType))
             {
                 var sFieldType = glGetDBValue(oClientInfo, "FieldType", "tsEntityPermissions",
-                                               "EntityID=" + lEntityID + " AND FieldName=" + gs2Sql(sFieldName), 0, PublicEnums.wfEnumDataSources.wfDataSourceSystem);
+                                               "EntityID=" + lEntityID + " AND FieldName=" + gsStr2Sql(sFieldName), 0, PublicEnums.wfEnumDataSources.wfDataSourceSystem);
 
                 if ((sFieldType == 1))
                     sSQLField = "Convert(nvarchar," + sEntityTable + "." + sFieldName + ")";

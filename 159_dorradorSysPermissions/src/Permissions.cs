@@ -99,7 +99,7 @@ namespace dorrador.Sys.Permissions
             // cached value is -1 for true and 0 for false.
             if (oClientInfo.oSessionCache.gbExistsValue("SysCheckTaskPermission", sTask, sUserName))
             {
-                 return oClientInfo.oSessionCache.glGetValue("SysCheckTaskPermission", sTask, sUserName).gbCBool();
+                 return oClientInfo.oSessionCache.glGetValue("SysCheckTaskPermission", sTask, sUserName, 0).gbCBool();
             }
 
             // A task name seen for the first time is inserted so it can be assigned later. The NOT
@@ -279,8 +279,8 @@ namespace dorrador.Sys.Permissions
             // one row existed, so a user who has rows but matched none is refused at the end.
             while (!rs.EOF)
             {
-                if (Permissions.mbCheckRuleParameter(oClientInfo, nValueType, rs.Fields["Comparetype"].lValue,
-                            vntParamValue, rs.Fields["CompareValue"].Value, rs.Fields["CompareValue2"].Value))
+                if (Permissions.mbCheckRuleParameter(oClientInfo, nValueType, rs["Comparetype"].lValue,
+                            vntParamValue, rs["CompareValue"].Value, rs["CompareValue2"].Value))
                 {
                     return true;
                 }
@@ -298,8 +298,8 @@ namespace dorrador.Sys.Permissions
                     "PermissionName=" + sRule.gs2Sql() + " AND UserName IN(" + sGroups + ") AND UserType=-1 AND (DivisionNr=0 OR DivisionNr=" + lDivision + ")");
                 while (!rs.EOF)
                 {
-                    if (Permissions.mbCheckRuleParameter(oClientInfo, nValueType, rs.Fields["Comparetype"].lValue,
-                                vntParamValue, rs.Fields["CompareValue"].Value, rs.Fields["CompareValue2"].Value))
+                    if (Permissions.mbCheckRuleParameter(oClientInfo, nValueType, rs["Comparetype"].lValue,
+                                vntParamValue, rs["CompareValue"].Value, rs["CompareValue2"].Value))
                     {
                         return true;
                     }
@@ -432,7 +432,7 @@ namespace dorrador.Sys.Permissions
         {
             string sUse;
 
-            sUse = oClientInfo.oSessionCache.gsGetValue("Permissions", "Permissions", "Use");
+            sUse = oClientInfo.oSessionCache.gsGetValue("Permissions", "Permissions", "Use", "");
             if (sUse.bIsNullOrEmpty())
             {
                 if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName='UsePermissions'") == 0) sUse = "0";
@@ -443,7 +443,7 @@ namespace dorrador.Sys.Permissions
 
             if (sUse == "0") return false;
 
-            sUse = oClientInfo.oSessionCache.gsGetValue("Permissions", "ListViewPrintPermissions", "Use");
+            sUse = oClientInfo.oSessionCache.gsGetValue("Permissions", "ListViewPrintPermissions", "Use", "");
             if (sUse.bIsNullOrEmpty())
             {
                 if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName='UseListViewPrintPermissions'") == 0) sUse = "0";
@@ -461,7 +461,7 @@ namespace dorrador.Sys.Permissions
         {
             string sUse;
 
-            sUse = oClientInfo.oSessionCache.gsGetValue("Permissions", "Permissions", "Use");
+            sUse = oClientInfo.oSessionCache.gsGetValue("Permissions", "Permissions", "Use", "");
             if (sUse.bIsNullOrEmpty())
             {
                 if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName='UsePermissions'") == 0) sUse = "0";
@@ -472,7 +472,7 @@ namespace dorrador.Sys.Permissions
 
             if (sUse == "0") return false;
 
-            sUse = oClientInfo.oSessionCache.gsGetValue("Permissions", "SalesOrderPermissions", "Use");
+            sUse = oClientInfo.oSessionCache.gsGetValue("Permissions", "SalesOrderPermissions", "Use", "");
             if (sUse.bIsNullOrEmpty())
             {
                 if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName='UseSalesOrderPermissions'") == 0) sUse = "0";
@@ -490,7 +490,7 @@ namespace dorrador.Sys.Permissions
         {
             string sUse;
 
-            sUse = oClientInfo.oSessionCache.gsGetValue("Permissions", "Permissions", "Use");
+            sUse = oClientInfo.oSessionCache.gsGetValue("Permissions", "Permissions", "Use", "");
             if (sUse.bIsNullOrEmpty())
             {
                 if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName='UsePermissions'") == 0) sUse = "0";
@@ -501,7 +501,7 @@ namespace dorrador.Sys.Permissions
 
             if (sUse == "0") return false;
 
-            sUse = oClientInfo.oSessionCache.gsGetValue("Permissions", "BaseRegisterPermissions", "Use");
+            sUse = oClientInfo.oSessionCache.gsGetValue("Permissions", "BaseRegisterPermissions", "Use", "");
             if (sUse.bIsNullOrEmpty())
             {
                 if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName='UseBaseRegisterPermissions'") == 0) sUse = "0";
@@ -673,7 +673,7 @@ namespace dorrador.Sys.Permissions
 
             if (oClientInfo.oSessionCache.gbExistsValue("SysCheckDataPermission_" + sAccess, sData, sUserName))
             {
-                return oClientInfo.oSessionCache.glGetValue("SysCheckDataPermission_" + sAccess, sData, sUserName).gbCBool();
+                return oClientInfo.oSessionCache.glGetValue("SysCheckDataPermission_" + sAccess, sData, sUserName, 0).gbCBool();
             }
 
 
@@ -846,7 +846,7 @@ namespace dorrador.Sys.Permissions
 
             // DefaultAllowed is cached for the session as "0" or "-1". Any nonzero database value
             // counts as allowed.
-            sDefault = oClientInfo.oSessionCache.gsGetValue("Permissions", "Settings", "Default");
+            sDefault = oClientInfo.oSessionCache.gsGetValue("Permissions", "Settings", "Default", "");
             if (sDefault.bIsNullOrEmpty())
             {
                 if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tsSecBaseData", "PropertyName='DefaultAllowed'") == 0) sDefault = "0";
@@ -1076,7 +1076,7 @@ namespace dorrador.Sys.Permissions
         {
             string sUser;
 
-            sUser = oClientInfo.oSessionCache.gsGetValue("Permissions", "Sim", "User");
+            sUser = oClientInfo.oSessionCache.gsGetValue("Permissions", "Sim", "User", "");
             if (sUser == "$") return "";
             if (sUser.bIsNotNullOrEmpty()) return sUser;
 

@@ -4,6 +4,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.BusinessTasks.Base.General;
 
 namespace dorrador.Sys.Workflow
@@ -178,7 +179,7 @@ namespace dorrador.Sys.Workflow
                     break;
                 case 2: //Currency
                     bIsCurr = true;
-                    cParamValue = oDynParams.get_cProp(sParamName, decimal.Zero);
+                    cParamValue = oDynParams[sParamName, decimal.Zero];
                     break;
                  case 3: //Date
                     bIsDate = true;

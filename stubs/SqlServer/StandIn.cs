@@ -178,7 +178,8 @@ namespace SqlServer
                 default: t = NpgsqlDbType.Text; clr = typeof(string); break;
             }
             if (!(v is DBNull) && v.GetType() != clr)
-                v = v is DateTimeOffset o ? o.DateTime : clr == typeof(byte[]) || clr == typeof(TimeSpan) ? v : Convert.ChangeType(v, clr, CultureInfo.InvariantCulture);
+                v = v is DateTimeOffset o ? o.DateTime : clr == typeof(string) ? Convert.ToString(v, CultureInfo.InvariantCulture)
+                    : clr == typeof(byte[]) || clr == typeof(TimeSpan) ? v : Convert.ChangeType(v, clr, CultureInfo.InvariantCulture);
             return new NpgsqlParameter(p.ParameterName.TrimStart('@'), t) { Value = v };
         }
     }

@@ -1,7 +1,7 @@
 // Rewrites the T-SQL of the program's statements into PostgreSQL: a small tokenizer builds a tree
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
-// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, @@IDENTITY, N'...').
+// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, @@IDENTITY, N'...', DELETE t, INSERT t).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
 // becomes "name" to match.
 using System;
@@ -126,14 +126,22 @@ namespace SqlServer
                 N n = L[i], nx = i + 1 < L.Count ? L[i + 1] : null;
                 if (IsHints(n)) continue;                                                    // t (NOLOCK)
                 if ((Is(n, "WITH") && IsHints(nx)) || (Is(n, "OPTION") && nx?.K == 'g') || (Is(n, "dbo") && nx?.S == ".")) { i++; continue; }
+                if (Is(n, "INSERT") && !Is(nx, "INTO")) { Add(sb, n.S + " INTO"); continue; }   // INSERT t(...) -> INSERT INTO t(...)
                 if (Is(n, "TOP") && nx != null)                                              // TOP n -> LIMIT n at the end
                 {
                     limit = nx.K == 'g' ? R(nx.Kids) : nx.S;
                     i += Is(i + 2 < L.Count ? L[i + 2] : null, "PERCENT") ? 2 : 1;
                     continue;
                 }
+                if (Is(n, "DELETE") && nx != null && (nx.K == 'w' || nx.K == 'q') && !Is(nx, "FROM"))   // DELETE t WHERE / DELETE t FROM t
+                {
+                    bool bFrom = L.Skip(i + 2).Any(k => Is(k, "FROM"));
+                    Add(sb, bFrom ? "DELETE" : "DELETE FROM");
+                    if (bFrom) i++;
+                    continue;
+                }
                 if (n.S == ";" && limit != null) { Add(sb, "LIMIT " + limit); limit = null; }
-                if (n.K == 'w' && nx?.K == 'g') { Add(sb, Call(n.S, nx.Kids)); i++; continue; }
+                if (n.K == 'w' && nx?.K == 'g' && !IsHints(nx)) { Add(sb, Call(n.S, nx.Kids)); i++; continue; }
                 switch (n.K)
                 {
                     case 'q': Add(sb, "\"" + n.S.ToLowerInvariant() + "\""); break;
