@@ -448,3 +448,31 @@ CREATE TABLE tsUserDataViewClauses (
 
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
 VALUES ('DataViewData', 'Common', 2, 1, 4, 'dorrador.Sys.DataViews', 'dorrador.Sys.DataViews.GeneralSource');
+
+-- ---------------------------------------------------------------------------------------------
+-- 092 BusinessTasks.Base.ProductUnits: a product's base unit and other quantity units, the bill
+-- of material positions that keep a unit from being deleted, weight units
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS BaseUnit varchar(50);
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS BaseDecimals integer NOT NULL DEFAULT 0;
+CREATE TABLE tdProductUnits (
+  ProductID      integer,
+  Unit           varchar(50),
+  UnitConversion numeric(19,8) NOT NULL DEFAULT 0,
+  UnitDecimals   integer NOT NULL DEFAULT 0,
+  UnitEANNumber  varchar(50),
+  PRIMARY KEY (ProductID, Unit)
+);
+CREATE TABLE tdComponentPos (
+  ComponentPosID     integer PRIMARY KEY,
+  ComponentPosTypeID integer NOT NULL DEFAULT 0,
+  ReferenceKeyID     integer NOT NULL DEFAULT 0,
+  ComponentPosUnit   varchar(50),
+  BaseUnit           varchar(50)
+);
+CREATE TABLE tdWeightUnits (UnitName varchar(50) PRIMARY KEY, UnitDesc varchar(100), UnitCoefficient integer NOT NULL DEFAULT 3, UnitConversion numeric(19,8) NOT NULL DEFAULT 1);
+
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, BaseDecimals) VALUES (9201, 'P-9201', 'Stk', 2), (9202, 'P-9202', 'Stk', 0);
+INSERT INTO tdProductUnits (ProductID, Unit, UnitConversion, UnitDecimals) VALUES (9201, 'Karton', 12, 0), (9201, 'Pack', 4, 1), (9202, 'Karton', 10, 0), (9202, 'Palette', 500, 0);
+INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentPosUnit, BaseUnit) VALUES (920201, 2, 9202, 'Palette', 'Stk');
+INSERT INTO tdWeightUnits (UnitName, UnitDesc, UnitCoefficient, UnitConversion) VALUES ('lb', 'Pfund', 3, 0.45359237), ('zt', 'Zentner', 5, 0.5);

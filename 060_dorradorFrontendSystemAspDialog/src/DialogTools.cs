@@ -5,6 +5,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Xml;
+using PublicEnums = dorrador.Sys.Main.PublicEnums;
 
 namespace dorrador.FrontendSystem.AspDialog
 {
@@ -72,7 +73,7 @@ namespace dorrador.FrontendSystem.AspDialog
                     sSearchString = "DialogPath=" + DataTools.gsStr2Sql(sAwpPath);
                     // Custom parts are read in DialogIndex order, so each appended or prepended
                     // part's position depends on that order.
-                    rsXmlDialogs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsXmlDialogs", sSearchString, "", "DialogIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    rsXmlDialogs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsXmlDialogs", sSearchString, "", "DialogIndex", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     Boolean bModulePermission = default(Boolean);
                     Boolean bCustomDialog = false;
@@ -146,7 +147,7 @@ namespace dorrador.FrontendSystem.AspDialog
                             // Nested parts are keyed by the parent part's ActionSource and read
                             // from the second database. They are always appended and only need
                             // module permission, without an edition check.
-                            Recordset rsCustomXmlDialogs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsXmlDialogs", sSearchString, "", "DialogIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                            Recordset rsCustomXmlDialogs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsXmlDialogs", sSearchString, "", "DialogIndex", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                             while (!rsCustomXmlDialogs.EOF)
                             {

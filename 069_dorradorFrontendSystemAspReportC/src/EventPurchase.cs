@@ -2,8 +2,6 @@ using System;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Data.PublicEnums;
-using dorrador.Sys.Log;
 
 namespace dorrador.FrontendSystem.AspReportCustomFields
 {

@@ -4,9 +4,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Document;
-using dorrador.FrontendSystem.AspDataView;
 using dorrador.FrontendSystem.AspReports;
-using dorrador.FrontendSystem.AspReports.SmartReportTools;
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes
 {

@@ -3,7 +3,6 @@ using System;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
-using dorrador.FrontendSystem.AspDataView;
 using dorrador.FrontendSystem.AspReports;
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes

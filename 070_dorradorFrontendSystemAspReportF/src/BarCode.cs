@@ -7,7 +7,6 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Document;
-using dorrador.FrontendSystem.AspReports.SmartReportTools;
 using dorrador.FrontendSystem.AspTools;
 using Spire.Barcode;
 

@@ -14,7 +14,6 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.FrontendSystem.AspReports;
-using dorrador.FrontendSystem.AspReports.SmartReportTools;
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes
 {

@@ -8,9 +8,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Document;
-using dorrador.FrontendSystem.AspDataView;
 using dorrador.FrontendSystem.AspReports;
-using dorrador.FrontendSystem.AspChart;
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes
 {

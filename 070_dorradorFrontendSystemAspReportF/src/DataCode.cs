@@ -5,9 +5,7 @@ using System.Linq;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
-using dorrador.FrontendSystem.AspDataView;
 using dorrador.FrontendSystem.AspReports;
-using dorrador.FrontendSystem.AspReports.SmartReportTools;
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes
 {

@@ -7,7 +7,6 @@ using dorrador.Sys.Document;
 using dorrador.FrontendSystem;
 using dorrador.FrontendSystem.AspDialog;
 using dorrador.FrontendSystem.DataView;
-using dorrador.FrontendSystem.AspReports.SmartReportTools;
 using dorrador.Sys.Xml;
 
 

@@ -2,7 +2,6 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.FrontendSystem;
-using dorrador.FrontendSystem.AspReports.SmartReportTools;
 
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes

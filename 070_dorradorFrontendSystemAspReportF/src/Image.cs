@@ -4,7 +4,6 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Document;
-using dorrador.FrontendSystem.AspReports.SmartReportTools;
 
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes

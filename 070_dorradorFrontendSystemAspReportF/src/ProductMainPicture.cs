@@ -4,8 +4,6 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Document;
 using dorrador.Sys.Main;
 using dorrador.FrontendSystem.AspReports;
-using dorrador.FrontendSystem.AspReports.SmartReportTools;
-using dorrador.FrontendSystem.AspReports.SmartReportInterfaces;
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes
 {

@@ -5,7 +5,6 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 using dorrador.FrontendSystem.AspReports;
-using dorrador.FrontendSystem.AspReports.SmartReportInterfaces;
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes
 {

@@ -8,7 +8,6 @@ using dorrador.Sys.Tools;
 using System.Xml;
 using dorrador.Sys.Main;
 using dorrador.Sys.Document;
-using dorrador.FrontendSystem.AspPrint;
 
 namespace dorrador.FrontendSystem.AspReports
 {

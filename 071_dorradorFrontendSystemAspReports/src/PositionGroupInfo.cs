@@ -1,4 +1,3 @@
-using dorrador.FrontendSystem.AspPrint;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
 

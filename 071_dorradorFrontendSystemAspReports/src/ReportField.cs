@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using wfSysHTMLTools;
 using dorrador.Sys.Data;
-using dorrador.Sys.XmlTools;
 using dorrador.Sys.Tools;
 using HtmlAgilityPack;
 using SysData = dorrador.Sys.Data;

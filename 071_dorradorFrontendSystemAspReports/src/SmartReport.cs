@@ -1,7 +1,6 @@
 using dorrador.FrontendApp.Print;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
-using dorrador.Sys.Print.PdfDocument;
 using dorrador.Sys.Tools;
 using SmartReportTools;
 using System;

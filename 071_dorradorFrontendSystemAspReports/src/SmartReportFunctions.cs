@@ -3,12 +3,10 @@ using System.Collections.Generic;
 using System.Linq;
 using dorrador.Sys.Main;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Permissions;
 
-using dorrador.WOSD.Structs;
 using dorrador.FrontendSystem.AspReports;
 
 namespace dorrador.FrontendSystem.AspReports

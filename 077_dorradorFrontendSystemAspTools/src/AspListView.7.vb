@@ -586,7 +586,7 @@ Public Class AspListViewCol
     Public sPaddingLeft As String
     Public sPaddingRight As String
     Public lType As wfEnumAspListViewColTypes = wfEnumAspListViewColTypes.wfColTypeText
-    Public lDataType As wfEnumDataTypes = wfEnumDataTypes.wfDataTypeText 'Standard
+    Public lDataType As wfEnumDataTypes = wfEnumDataTypes.wfDataTypeString 'Standard
     Public bMemoText As Boolean 'Auf True stellen, wenn mehrzeiliger Text
     Public sFormat As String
     Public bOrder As Boolean
@@ -784,7 +784,7 @@ Public Class AspListViewCols
     Public Function oAddCol(ByVal sID As String, _
                                 ByVal sText As String, _
                                 Optional ByVal sWidth As String = "*", _
-                                Optional ByVal lDataType As wfEnumDataTypes = wfEnumDataTypes.wfDataTypeText, _
+                                Optional ByVal lDataType As wfEnumDataTypes = wfEnumDataTypes.wfDataTypeString, _
                                 Optional ByVal lAlign As wfEnumAligns = wfEnumAligns.wfAlignLeft, _
                                 Optional ByVal bOrder As Boolean = False, _
                                 Optional ByVal bFilter As Boolean = False) As AspListViewCol

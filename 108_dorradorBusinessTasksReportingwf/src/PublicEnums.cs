@@ -1,14 +1,6 @@
-using dorrador.Sys.Bases;
-using dorrador.Sys.CustomControls;
 using dorrador.Sys.Data;
-using dorrador.Sys.Files;
-using dorrador.Sys.Log;
 using dorrador.Sys.Main;
-using dorrador.Sys.Multilingual;
 using dorrador.Sys.Permissions;
-using dorrador.Sys.Process;
-using dorrador.Sys.Security;
-using dorrador.Sys.Signature;
 using dorrador.Sys.Tools;
 namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 {

@@ -1,13 +1,9 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using dorrador.Sys.Bases;
-using dorrador.Sys.CustomControls;
 using dorrador.Sys.Data;
-using dorrador.Sys.Log;
 using dorrador.Sys.Main;
 using dorrador.Sys.Permissions;
-using dorrador.Sys.Process;
 using dorrador.Sys.Tools;
 
 namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
@@ -53,8 +49,8 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 		public static int glGetRptPageCount(ClientInfo oClientInfo, int lRecordCount)
 		{
 			
-			// Every report shares the numeric-report page size, whatever the calling report is.
-			int nPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeNumericReport);
+			// Every report shares the report page size, whatever the calling report is.
+			int nPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			// record count / page size
 			if (lRecordCount > 0) {return (lRecordCount - 1) / nPageSize + 1;}
 			else {return 0;}

@@ -19,5 +19,24 @@ namespace dorrador.Sys.Main
             wfSysLockTypePrivate,
             wfSysLockTypeExclusive
         }
+        /// <summary>
+        /// tsXmlDialogs.ActionType: ActionSource names a template file, or holds the XML itself.
+        /// </summary>
+        public enum wfEnumActionType
+        {
+            wfFile = 1,
+            wfCode = 2
+        }
+        /// <summary>
+        /// tdAttributes.AttributeType (1 number, 4 yes/no, 7 text, 8 memo, 9 entity reference).
+        /// </summary>
+        public enum wfEnumAttributeTypes
+        {
+            wfAttributeNumeric = 1,
+            wfAttributeBoolean = 4,
+            wfAttributeText = 7,
+            wfAttributeMemo = 8,
+            wfAttributeEntityReference = 9
+        }
     }
 }

@@ -6,6 +6,9 @@ namespace dorrador.Sys.Main
 {
     public class SysEvents
     {
+        /// <summary>The EventType column: 0 info, 1 before, 2 after.</summary>
+        public enum wfEventType : short { wfInfoEvent = 0, wfBeforeEvent = 1, wfAfterEvent = 2 }
+
         public static string gsRaiseInfoEvent(ClientInfo oClientInfo, string sPublisher, string sEventName)
         {
             return gsRaiseInfoEvent(oClientInfo, sPublisher, sEventName, "");

@@ -3,23 +3,6 @@ using dorrador.Sys.Data;
 namespace dorrador.Sys.Tools
 {
     /// <summary>
-    /// The conversion and string helpers of DataTypeFunctions, StringFunctions and DataTools in the
-    /// extension form the C# parts call them in (sValue.gsStr2Sql(), vntValue.glCInt() ...).
-    /// </summary>
-    public static class ToolsExtensions
-    {
-        public static string gsStr2Sql(this string sValue) => DataTools.gsStr2Sql(sValue);
-        public static int glCInt(this object vntValue) => DataTypeFunctions.glCInt(vntValue);
-        public static string gsCStr(this object vntValue) => DataTypeFunctions.gsCStr(vntValue);
-        public static decimal gcCCur(this object vntValue) => DataTypeFunctions.gcCCur(vntValue);
-        public static bool gbCBool(this object vntValue) => DataTypeFunctions.gbCBool(vntValue);
-        public static string Left(this string sValue, int lLen) => StringFunctions.Left(sValue, lLen);
-        public static string Mid(this string sValue, int lStart) => StringFunctions.Mid(sValue, lStart);
-        public static int Len(this string sValue) => StringFunctions.Len(sValue);
-        public static string LCase(this string sValue) => StringFunctions.LCase(sValue);
-    }
-
-    /// <summary>
     /// Empty-string tests as plain functions, for files that import them with "using static".
     /// </summary>
     public static class BooleanFunctions

@@ -1,0 +1,45 @@
+Imports dorrador.Sys.Data
+
+Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
+
+    ''' <summary>
+    ''' The CMS request info as far as the workplace uses it. Cached links carry the tokens
+    ''' below in place of the client ID and web roots; the caller replaces them per request.
+    ''' </summary>
+    Public Class ASPCMSInfo
+        Public oClientInfo As ClientInfo
+        Public bSSL As Boolean
+
+        Public ReadOnly Property wfCacheClientID() As String
+            Get
+                Return "$ClientID$"
+            End Get
+        End Property
+
+        Public ReadOnly Property sWebPageRoot() As String
+            Get
+                Return "$WebPageRoot$"
+            End Get
+        End Property
+
+        Public ReadOnly Property sWebPageRootSSL() As String
+            Get
+                Return "$WebPageRootSSL$"
+            End Get
+        End Property
+
+        Public ReadOnly Property sWebPageRootSSLFinal() As String
+            Get
+                Return SysOptions.sWebRootName(True, oClientInfo.sAppName)
+            End Get
+        End Property
+    End Class
+
+    Public Class ASPCMSFunctions
+        ''' <summary>Link to a CMS site or site group, with the cache tokens of oInfo.</summary>
+        Public Shared Function gsActionCMS(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ByVal lGroupID As Integer, Optional ByVal bSSL As Boolean = False) As String
+            Return If(bSSL, oInfo.sWebPageRootSSL, oInfo.sWebPageRoot) & "/CMS/CMS.aspx?ClientID=" & oInfo.wfCacheClientID & "&SiteID=" & lSiteID & "&GroupID=" & lGroupID
+        End Function
+    End Class
+
+End Namespace
