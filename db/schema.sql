@@ -273,6 +273,53 @@ CREATE TABLE tdDocumentVersions (
 
 CREATE TABLE tdDocumentReferences (ReferenceID integer, DocumentID integer, TypeID integer, PRIMARY KEY (ReferenceID, DocumentID, TypeID));
 
+INSERT INTO tsDocumentTypes (DocumentTypeID, DocumentTypeDescIIS, DocumentExtension) VALUES (1, 'text/plain', '.txt'), (2, 'application/pdf', '.pdf');
+
+-- DocStorage asks SQL Server's catalogue for the documents database wfUserDocuments_<database>
+-- (master..sysdatabases, which the stand-in reads as master.sysdatabases); db/setup.sh creates it
+-- for "enterprise". The documents connection of a database named neither wfUser_... nor wfData...
+-- is the database itself (ClientProperties), so the binaries stay in tdDocumentBinary above.
+CREATE SCHEMA master;
+CREATE VIEW master.sysdatabases AS SELECT datname::text COLLATE nocase AS name FROM pg_database;
+
+-- Document permissions: the Documents entity (its owner column is UserName) and item approvals.
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS EntityID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DBIndexFieldType integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DBOwnerField varchar(100);
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DBOwnerField)
+VALUES ('Documents', 30, 'tdDocuments', 'DocumentID', 1, 'UserName') ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tsSecItemApprovals (
+  ItemID     integer,
+  EntityID   integer,
+  UserName   varchar(50),
+  UserType   integer NOT NULL DEFAULT 0,
+  Permission integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (ItemID, EntityID, UserName, UserType)
+);
+
+-- What the usage-type process looks for a binary's use in.
+CREATE TABLE tdMailInfos (MailID integer PRIMARY KEY, PrivateDocID integer);
+CREATE TABLE tdMailContents (ContentID integer PRIMARY KEY, PrivateDocID integer);
+
+-- What deleting a document clears besides its own rows.
+CREATE TABLE IF NOT EXISTS tdWebShopProductDocuments (ProductID integer, DocumentID integer, PRIMARY KEY (ProductID, DocumentID));
+CREATE TABLE IF NOT EXISTS tdProductCatalogs (CatalogID integer PRIMARY KEY);
+ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS DocumentIDLarge integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DocumentIDSmall integer NOT NULL DEFAULT 0;
+
+-- The handler that back-fills document sizes when a workplace starts, and the server process
+-- that sets the binaries' usage types.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
+VALUES ('Workplace', 'WorkplaceStart', 1, 9, 3, 'dorrador.Sys.Document', 'dorrador.Sys.Document.UpdateDocuments');
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize)
+VALUES ('DocumentUsageType', 'dorrador.Sys.Document', 'dorrador.Sys.Document.UsageTypeProcess', 50);
+
+-- A second session as a login leaves it, of a user without administrator rights (the permission
+-- rules let the administrator through).
+INSERT INTO tsUsers (UserInitials, UserName, UserDesc) VALUES ('EMP', 'Employee', 'Employee') ON CONFLICT DO NOTHING;
+INSERT INTO tsClients (ClientID, FirstAccess, LastAccess, UserInitials, ClientInfo)
+SELECT 'wf00000000-0000-0000-0000-000000000009', LOCALTIMESTAMP, LOCALTIMESTAMP, 'EMP',
+       concat_ws(chr(9), c, c, c, '1', '', '0', 'EMP', 'DE', '2', '0', '70', '', '')
+FROM (SELECT 'Provider=SQLOLEDB;Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise' AS c) s;
+
 -- ---------------------------------------------------------------------------------------------
 -- 150 Stock.StockLock: stock locks (header, warehouse, product and product-group rows) and the
 -- warehouse and product master data that setting and testing a lock reads
@@ -470,9 +517,279 @@ CREATE TABLE tdComponentPos (
   ComponentPosUnit   varchar(50),
   BaseUnit           varchar(50)
 );
+-- 158 Dictionary.gsTranslate looks the messages up here for a session language other than the
+-- internal one (the seeded session's "DE").
+CREATE TABLE IF NOT EXISTS tsDictionary (Term varchar(1000), LanguageID varchar(10), Category varchar(100) NOT NULL DEFAULT '', Translation varchar(1000), PRIMARY KEY (Term, LanguageID, Category));
 CREATE TABLE tdWeightUnits (UnitName varchar(50) PRIMARY KEY, UnitDesc varchar(100), UnitCoefficient integer NOT NULL DEFAULT 3, UnitConversion numeric(19,8) NOT NULL DEFAULT 1);
 
-INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, BaseDecimals) VALUES (9201, 'P-9201', 'Stk', 2), (9202, 'P-9202', 'Stk', 0);
-INSERT INTO tdProductUnits (ProductID, Unit, UnitConversion, UnitDecimals) VALUES (9201, 'Karton', 12, 0), (9201, 'Pack', 4, 1), (9202, 'Karton', 10, 0), (9202, 'Palette', 500, 0);
-INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentPosUnit, BaseUnit) VALUES (920201, 2, 9202, 'Palette', 'Stk');
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, BaseDecimals) VALUES (9211, 'P-9211', 'Stk', 2), (9212, 'P-9212', 'Stk', 0);
+INSERT INTO tdProductUnits (ProductID, Unit, UnitConversion, UnitDecimals) VALUES (9211, 'Karton', 12, 0), (9211, 'Pack', 4, 1), (9212, 'Karton', 10, 0), (9212, 'Palette', 500, 0);
+INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentPosUnit, BaseUnit) VALUES (921201, 2, 9212, 'Palette', 'Stk');
 INSERT INTO tdWeightUnits (UnitName, UnitDesc, UnitCoefficient, UnitConversion) VALUES ('lb', 'Pfund', 3, 0.45359237), ('zt', 'Zentner', 5, 0.5);
+
+-- ---------------------------------------------------------------------------------------------
+-- 098 BusinessTasks.Base.Updates.General: the save of a base-data dialog page runs the plug-ins
+-- (IBaseUpdate) that tsBaseEditUpdates names (BusinessComponent = assembly, BusinessTask =
+-- class) in UpdateIndex order; General saves the page's table by its GeneralTemplate; ChangeLog
+-- writes the change log; the EntityDelete handlers clean up after a delete.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS EntityID integer NOT NULL DEFAULT 0;
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS DBIndexFieldType integer NOT NULL DEFAULT 0;
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS DescriptionField varchar(100);
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS UniqueField varchar(100);
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS DBDefaultClause varchar(255);
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS Datasource integer NOT NULL DEFAULT 2;
+CREATE TABLE tsBaseEdit (
+  BaseEditName    varchar(100) PRIMARY KEY,
+  BaseEditDesc    varchar(255),
+  EntityName      varchar(100),
+  AllowNewRecords smallint NOT NULL DEFAULT 0,
+  NoDefaultClause smallint NOT NULL DEFAULT 0
+);
+CREATE TABLE tsBaseEditUpdates (
+  BaseEditName      varchar(100),
+  PageIndex         integer NOT NULL DEFAULT 0,
+  UpdateIndex       integer NOT NULL DEFAULT 0,
+  BusinessComponent varchar(255),
+  BusinessTask      varchar(255),
+  GeneralTemplate   varchar(255),
+  GeneralTable      varchar(100),
+  GeneralIndex      varchar(100),
+  GeneralIndexType  integer NOT NULL DEFAULT 0,
+  GeneralIndexAuto  integer NOT NULL DEFAULT 0,
+  ChangeDateAuto    integer NOT NULL DEFAULT 0,
+  GeneralDataSource integer NOT NULL DEFAULT 2,
+  PRIMARY KEY (BaseEditName, PageIndex, UpdateIndex)
+);
+CREATE TABLE tdBaseNumberFormats (EntityName varchar(100) PRIMARY KEY, Numeric smallint NOT NULL DEFAULT 0);
+CREATE TABLE tsChangeLogTables (EntityID integer PRIMARY KEY, LogType integer NOT NULL DEFAULT 0);
+CREATE TABLE tsChangeLog (
+  LogID      integer PRIMARY KEY,
+  EntityID   integer,
+  RecordID   integer,
+  SubType    varchar(100),
+  ChangeDate timestamp,
+  UserName   varchar(50),
+  ChangeType integer,
+  RecordDesc varchar(100)
+);
+CREATE TABLE tsChangeLogValues (LogID integer, FieldName varchar(100), ValueOld varchar(4000), ValueNew varchar(4000));
+CREATE TABLE tsAddressEntities (EntityName varchar(100) PRIMARY KEY, AddressIDField varchar(100));
+CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdCustomers (CustomerID integer PRIMARY KEY);
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Name1 varchar(255);
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Name2 varchar(255);
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Matchcode varchar(100);
+CREATE TABLE IF NOT EXISTS tdWebShopProducts (ProductID integer PRIMARY KEY);
+ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS DirectCallName varchar(255);
+CREATE TABLE tdWebShopProductDirectNames (ProductID integer, LanguageID varchar(10), DirectCallName varchar(255), PRIMARY KEY (ProductID, LanguageID));
+CREATE TABLE tdWebShopProductInvalidDirectName (
+  InvalidDirectCallName   varchar(255) PRIMARY KEY,
+  LanguageID              varchar(10),
+  ProductDesc             varchar(255),
+  DeleteDate              timestamp,
+  DeletedProductName1     varchar(255),
+  DeletedProductName2     varchar(255),
+  DeletedProductMatchcode varchar(100)
+);
+
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType) VALUES
+  ('Addresses', 1000, 'tdAddresses', 'AddressID', 1), ('Customers', 1100, 'tdCustomers', 'CustomerID', 1),
+  ('Products', 2000, 'tdProducts', 'ProductID', 1)
+ON CONFLICT (EntityName) DO NOTHING;
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DescriptionField) VALUES
+  ('ProductGroups', 2100, 'tdProductGroups', 'ProductGroupName', 0, 'ProductGroupName')
+ON CONFLICT (EntityName) DO NOTHING;
+INSERT INTO tsAddressEntities (EntityName, AddressIDField) VALUES ('Customers', 'AddressID');
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('EntityDelete', 'Customers', 1, 1, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.AddressCache'),
+  ('EntityDelete', 'Customers', 2, 1, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.AddressDelete'),
+  ('EntityDelete', 'Customers', 2, 2, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.ChangeLogDelete'),
+  ('EntityDelete', 'Products', 2, 1, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.ProductDelete'),
+  ('EntityDelete', 'Products', 2, 2, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.ProductDirectNames');
+-- The product group dialog: the generic save of tdProductGroups.
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('ProductGroups', 'Warengruppen', 'ProductGroups', -1);
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType) VALUES
+  ('ProductGroups', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/productgroups/table.xml', 'tdProductGroups', 'ProductGroupName', 0);
+
+-- ---------------------------------------------------------------------------------------------
+-- 156 BusinessTasks.Stock.StockVariants: dimensions, their types and values, a product's
+-- dimensions, its variants and the dimension values of each variant
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE tdDimensionTypes (DimensionTypeID integer PRIMARY KEY, DimensionTypeDesc varchar(100), IsCharge smallint NOT NULL DEFAULT 0, IsSerialNumber smallint NOT NULL DEFAULT 0);
+CREATE TABLE tdDimensions (DimensionID integer PRIMARY KEY, DimensionName varchar(100), DimensionType integer NOT NULL DEFAULT 0, Mandetory smallint NOT NULL DEFAULT -1, OrderIndex integer NOT NULL DEFAULT 0);
+CREATE TABLE tdDimensionValues (ValueID integer PRIMARY KEY, DimensionID integer, ValueDesc varchar(255), OrderIndex integer NOT NULL DEFAULT 0);
+CREATE TABLE tdCharges (ChargeID integer PRIMARY KEY, ChargeNumber varchar(100), ProductID integer);
+CREATE TABLE tdProductDimensions (
+  ProductID   integer,
+  DimensionID integer,
+  OrderIndex  integer NOT NULL DEFAULT 0,
+  Mandetory   smallint NOT NULL DEFAULT -1,
+  ValueType   integer NOT NULL DEFAULT 0,
+  MinValue    varchar(100),
+  MaxValue    varchar(100),
+  PRIMARY KEY (ProductID, DimensionID)
+);
+CREATE TABLE tdProductVariants (
+  VariantID             integer PRIMARY KEY,
+  ProductID             integer,
+  VariantDesc           varchar(255),
+  VariantText           text,
+  IsExpired             smallint NOT NULL DEFAULT 0,
+  MainVariantID         integer NOT NULL DEFAULT 0,
+  DimensionCombinations varchar(100)
+);
+CREATE TABLE tdDimensionCombinations (VariantID integer, DimensionID integer, DimensionValueID integer, PRIMARY KEY (VariantID, DimensionID));
+
+INSERT INTO tdDimensionTypes (DimensionTypeID, DimensionTypeDesc) VALUES (1, 'Merkmal');
+INSERT INTO tdDimensions (DimensionID, DimensionName, DimensionType, OrderIndex) VALUES (1, 'Farbe', 1, 1), (2, 'Größe', 1, 2);
+INSERT INTO tdDimensionValues (ValueID, DimensionID, ValueDesc, OrderIndex) VALUES (11, 1, 'rot', 1), (12, 1, 'blau', 2), (21, 2, 'S', 1), (22, 2, 'M', 2);
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, BaseDecimals) VALUES (9561, 'P-9561', 'Stk', 0);
+INSERT INTO tdProductDimensions (ProductID, DimensionID, OrderIndex) VALUES (9561, 1, 1), (9561, 2, 2);
+
+-- ---------------------------------------------------------------------------------------------
+-- 096 BusinessTasks.Base.Updates.Assets: the save checks of the asset dialog (tsBaseEditUpdates
+-- of 098) on assets and their bookings
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE tdAssets (
+  AssetID                  integer PRIMARY KEY,
+  AssetNumber              varchar(50),
+  CurrentValue             numeric(19,4) NOT NULL DEFAULT 0,
+  AccrualVariantChangeDate timestamp
+);
+CREATE TABLE tdAssetBookings (
+  AssetBookingID integer PRIMARY KEY,
+  AssetID        integer,
+  BookingType    integer NOT NULL DEFAULT 0,
+  BookingDate    timestamp,
+  BookingPeriod  varchar(20)
+);
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('Assets', 'Anlagen', 'Assets', -1);
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('Assets', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_UniqueNumberValidation'),
+  ('Assets', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_AccrualDataValidation');
+
+-- ---------------------------------------------------------------------------------------------
+-- Accounting (issue 13): 086 Balance, 053 Cost, 057 PaymentSEPA, 109 Konfipay. Periods and user
+-- preferences as 158 Period and User read them; master data shared with the sales parts.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdPeriods (Period integer PRIMARY KEY, PeriodDesc varchar(50), StartDate timestamp, EndDate timestamp,
+  PeriodClosed smallint NOT NULL DEFAULT 0, PeriodLocked smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tsUserPreferences (Preference varchar(255), UserName varchar(50), PrefValue text, PRIMARY KEY (Preference, UserName));
+CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY);
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Name1 varchar(100);
+CREATE TABLE IF NOT EXISTS tdSuppliers (SupplierID integer PRIMARY KEY);
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierNumber varchar(50);
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0;
+-- 053: cost centres and objectives, cost booking sessions and positions, their cost postings
+CREATE TABLE IF NOT EXISTS tdBaseNumberFormats (EntityName varchar(100) PRIMARY KEY);
+ALTER TABLE tdBaseNumberFormats ADD COLUMN IF NOT EXISTS NumberPrefix varchar(20);
+CREATE TABLE IF NOT EXISTS tdImpersonalAccounts (AccountID integer PRIMARY KEY, AccountNumber varchar(20), AccountDesc varchar(100));
+CREATE TABLE tdCostCenter (CostCenterID integer PRIMARY KEY, CostCenterNumber varchar(20));
+CREATE TABLE tdCostObjectives (CostObjectiveID integer PRIMARY KEY, CostObjectiveNumber varchar(20));
+CREATE TABLE tdCostBookingSessions (SessionID serial PRIMARY KEY, SessionDesc varchar(255), CostType integer, UserName varchar(50),
+  DivisionNr integer, BookingDate timestamp, BookingPeriod integer);
+CREATE TABLE tdCostBookingSessionPos (PosID serial PRIMARY KEY, SessionID integer, CostType integer, PosState integer NOT NULL DEFAULT 0,
+  UserName varchar(50), DivisionNr integer, BookingDate timestamp, BookingPeriod integer, DocumentNumber varchar(50),
+  BookingText varchar(255), BookingAmount numeric(19,4), ImpersonalAccountId integer, BookingMemo text, CreditCost integer, DebitCost integer);
+CREATE TABLE IF NOT EXISTS tdBookingJournalCostAcc (JournalCostAccID serial PRIMARY KEY);
+ALTER TABLE tdBookingJournalCostAcc ADD COLUMN IF NOT EXISTS CostSessionPosID integer;
+ALTER TABLE tdBookingJournalCostAcc ADD COLUMN IF NOT EXISTS DebitAmountInternal numeric(19,4);
+-- 057: house bank accounts, payment and debit advice batches with their positions, supplier banks
+CREATE TABLE IF NOT EXISTS tdBankAccounts (BankAccountID integer PRIMARY KEY);
+ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS BankAccountName varchar(100);
+ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS IBAN varchar(34);
+ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS BIC varchar(11);
+ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS BankXSD varchar(100);
+ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS BankXSD2 varchar(100);
+CREATE TABLE IF NOT EXISTS tdBankDataS (BankDataID integer PRIMARY KEY, SupplierID integer, BankIBAN varchar(34), BankBIC varchar(11),
+  BankAccountOwner varchar(100));
+CREATE TABLE IF NOT EXISTS tdOpenItemsCredMain (OpenItemID integer PRIMARY KEY);
+ALTER TABLE tdOpenItemsCredMain ADD COLUMN IF NOT EXISTS SupplierID integer;
+ALTER TABLE tdOpenItemsCredMain ADD COLUMN IF NOT EXISTS OpenItemNr varchar(50);
+CREATE TABLE IF NOT EXISTS tdPaymentBatches (BatchID integer PRIMARY KEY);
+ALTER TABLE tdPaymentBatches ADD COLUMN IF NOT EXISTS BatchNumber varchar(50);
+ALTER TABLE tdPaymentBatches ADD COLUMN IF NOT EXISTS DueDate timestamp;
+ALTER TABLE tdPaymentBatches ADD COLUMN IF NOT EXISTS OutputType integer;
+ALTER TABLE tdPaymentBatches ADD COLUMN IF NOT EXISTS BankAccountID integer;
+ALTER TABLE tdPaymentBatches ADD COLUMN IF NOT EXISTS OutputContent bytea;
+ALTER TABLE tdPaymentBatches ADD COLUMN IF NOT EXISTS OutputFileName varchar(255);
+ALTER TABLE tdPaymentBatches ADD COLUMN IF NOT EXISTS OutputReportData text;
+CREATE TABLE IF NOT EXISTS tdPaymentBatchPos (PosID integer PRIMARY KEY);
+ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS BatchID integer;
+ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS OpenItemID integer;
+ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS SupplierBankID integer;
+ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS PaymentDesc varchar(255);
+ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS CurrUnit varchar(10);
+ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS PaymentAmount numeric(19,4);
+ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS SumPosID integer;
+ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS OpenItemChanged smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdDebitAdviceBaseData (BaseDataName varchar(100), DivisionNr integer, BaseDataValue varchar(255),
+  PRIMARY KEY (BaseDataName, DivisionNr));
+-- 057: the SEPA file of a payment batch is written by SEPAPayment, a before-handler of the
+-- payment proposal's batch processing (056 PaymentProposalProcess raises it).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('PaymentProposal', 'ProcessProposalBatch', 1, 1, 4, 'dorrador.BusinessTasks.Accounting.PaymentSEPA.dll', 'dorrador.BusinessTasks.Accounting.PaymentSEPA.SEPAPayment'),
+  ('PaymentDebtProposal', 'ProcessProposalBatch', 1, 1, 4, 'dorrador.BusinessTasks.Accounting.PaymentSEPA.dll', 'dorrador.BusinessTasks.Accounting.PaymentSEPA.SEPADebtPayment'),
+  ('DebitAdviceProposal', 'ProcessProposalBatch', 1, 1, 4, 'dorrador.BusinessTasks.Accounting.PaymentSEPA.dll', 'dorrador.BusinessTasks.Accounting.PaymentSEPA.SEPAAdvice');
+-- 053: the undo of a cost booking session runs as a server process (sParams: the SessionID).
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('AccountingCostUndoProcessSession', 'dorrador.BusinessTasks.Accounting.Cost', 'dorrador.BusinessTasks.Accounting.Cost.UndoProcessSession', 50);
+
+-- ---------------------------------------------------------------------------------------------
+-- 108 BusinessTasks.Reporting.wfIRptInterface: the page size the list reports are paged by
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tsSettings (Setting, SettingValue) VALUES ('PageSizeReporting', '20');
+
+-- ---------------------------------------------------------------------------------------------
+-- 154 BusinessTasks.Stock.StockSerialNumbers: serial numbers (one row per ident dimension of an
+-- ident group), the dimension's number mask, and the ident-group counter per product that
+-- RecordID.glGetNextRecordIndexID asks the procedure spwfGetNextRecordIndexID for
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdDimensions ADD COLUMN IF NOT EXISTS DimensionFormat varchar(100);
+ALTER TABLE tdDimensions ADD COLUMN IF NOT EXISTS DimensionUniqueAllProducts smallint NOT NULL DEFAULT 0;
+CREATE TABLE tdSerialNumbers (
+  ProductID    integer,
+  VariantID    integer NOT NULL DEFAULT 0,
+  IdentGroup   integer,
+  DimensionID  integer,
+  SerialNumber varchar(100),
+  IsUsed       smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (ProductID, IdentGroup, DimensionID)
+);
+CREATE TABLE tsRecordIndexIDs (TableName varchar(100), TableIndex integer, MaxRecordID integer NOT NULL DEFAULT 0, PRIMARY KEY (TableName, TableIndex));
+CREATE FUNCTION spwfGetNextRecordIndexID(sTable varchar, lTableIndex integer, OUT lRecordID integer) LANGUAGE sql AS $$
+  INSERT INTO tsRecordIndexIDs (TableName, TableIndex, MaxRecordID) VALUES (sTable, lTableIndex, 1)
+  ON CONFLICT (TableName, TableIndex) DO UPDATE SET MaxRecordID = tsRecordIndexIDs.MaxRecordID + 1
+  RETURNING MaxRecordID
+$$;
+
+INSERT INTO tdDimensionTypes (DimensionTypeID, DimensionTypeDesc, IsSerialNumber) VALUES (3, 'Seriennummer', -1);
+INSERT INTO tdDimensions (DimensionID, DimensionName, DimensionType, Mandetory, DimensionFormat) VALUES (3, 'Seriennummer', 3, 0, 'SN-####');
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, BaseDecimals) VALUES (9541, 'P-9541', 'Stk', 0);
+
+-- ---------------------------------------------------------------------------------------------
+-- 155 BusinessTasks.Stock.StockValuation: a product's valuation prices per variant and division
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS VariantPrices smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS DivisionDependency smallint NOT NULL DEFAULT 0;
+CREATE TABLE tdProductStockInfo (
+  ProductID              integer,
+  VariantID              integer NOT NULL DEFAULT 0,
+  DivisionNr             integer NOT NULL DEFAULT 0,
+  ValuationPrice         numeric(19,4) NOT NULL DEFAULT 0,
+  MeanPurchasePrice      numeric(19,4) NOT NULL DEFAULT 0,
+  AverageStockPrice      numeric(19,4) NOT NULL DEFAULT 0,
+  LastPurchasePrice      numeric(19,4) NOT NULL DEFAULT 0,
+  AveragePurchasePrice   numeric(19,4) NOT NULL DEFAULT 0,
+  CalcPurchasePrice      numeric(19,4) NOT NULL DEFAULT 0,
+  CalcPurchasePrice2     numeric(19,4) NOT NULL DEFAULT 0,
+  LastManufacturingPrice numeric(19,4) NOT NULL DEFAULT 0,
+  AverageManufacturingPrice numeric(19,4) NOT NULL DEFAULT 0,
+  PRIMARY KEY (ProductID, VariantID, DivisionNr)
+);
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, VariantPrices, DivisionDependency) VALUES (9551, 'P-9551', 'Stk', 0, -1), (9552, 'P-9552', 'Stk', -1, 0);
+INSERT INTO tdProductStockInfo (ProductID, VariantID, DivisionNr, ValuationPrice) VALUES
+  (9551, 0, 0, 10), (9551, 0, 1, 11), (9551, 5, 0, 99),
+  (9552, 0, 0, 20), (9552, 7, 0, 21);

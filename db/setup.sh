@@ -15,9 +15,12 @@ for _ in $(seq 30); do pg_isready -q -h 127.0.0.1 && break; sleep 1; done
 
 as_postgres() { PGOPTIONS='-c client_min_messages=warning' runuser -u postgres -- psql -q -v ON_ERROR_STOP=1 -c "$1"; }
 as_postgres "DROP DATABASE IF EXISTS $name WITH (FORCE)"
+as_postgres "DROP DATABASE IF EXISTS wfuserdocuments_$name WITH (FORCE)"
 as_postgres "DROP ROLE IF EXISTS $name"
 as_postgres "CREATE ROLE $name LOGIN PASSWORD '$name'"
 as_postgres "CREATE DATABASE $name OWNER $name"
+# The documents database that DocStorage (009) looks for; the binaries stay in $name (schema.sql).
+as_postgres "CREATE DATABASE wfuserdocuments_$name OWNER $name"
 PGPASSWORD=$name psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U $name -d $name -f schema.sql >/dev/null
 
 # The program keeps SysUser and SysPwd in its own encoding (StringFunctions.gsEncryptString:

@@ -30,7 +30,7 @@ Public Class mfDashboard
         Dim sDorraDorPath As String = oClientInfo.sWebPageRoot
 
         oWriter.Write("<div id=""dashboard"">")
-        Dim oRS As Recordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsPhoneInfoViews", "", "", "PosID", PublicEnums.wfEnumDataSources.wfDataSourceData)
+        Dim oRS As Recordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsPhoneInfoViews", "", "", "PosID", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         While Not oRS.EOF
 

@@ -167,7 +167,7 @@ namespace dorrador.BusinessTasks.Stock.Valuation.ValuationGroup
 							}
 							else
 							{
-								oProp = (DynamicObject)colLgr.get_Item("M" + lMainID.ToString());
+								oProp = (DynamicObject)colLgr["M" + lMainID.ToString()];
 								oProp.set_Prop("WhID", oProp.get_sProp("WhID", "") + "_" + lWarehouseID.ToString());
 							}
 						}
@@ -212,7 +212,7 @@ namespace dorrador.BusinessTasks.Stock.Valuation.ValuationGroup
 			bool bValue;
 			try
 			{
-				bValue = mcolLocks.get_Item(lWarehouseID.ToString() + "-" + lProductID.ToString()).gbCBool();
+				bValue = mcolLocks[lWarehouseID.ToString() + "-" + lProductID.ToString()].gbCBool();
 			}
 			catch
 			{

@@ -14,6 +14,25 @@ Public Class DataTypeFunctions
         wfDataTypeTime = 5
         wfDataTypeLong = 6
         wfDataTypeSQLByteArray = 101
+        wfTypeString = wfDataTypeString
+        wfText = wfDataTypeString
+        wfTypeInteger = wfDataTypeInt
+        wfInteger = wfDataTypeInt
+        wfTypeDouble = wfDataTypeNumber
+        wfTypeDate = wfDataTypeDate
+        wfTypeDateTime = wfDataTypeDateTime
+        wfString = wfDataTypeString
+        wfDate = wfDataTypeDate
+        wfDateTime = wfDataTypeDateTime
+        wfTime = wfDataTypeTime
+        wfCurrency = wfDataTypeNumber
+        wfLongInteger = wfDataTypeInt
+        DT_STRING = wfDataTypeString
+        DT_TIME = wfDataTypeDate
+        DT_TIMESTAMP = wfDataTypeDateTime
+        DT_TIMEONLY = wfDataTypeTime
+        DT_CURRENCY = wfDataTypeNumber
+        DT_LONG = wfDataTypeInt
     End Enum
 
     Public Enum wfEnumDateFormats

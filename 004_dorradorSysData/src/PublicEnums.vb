@@ -21,6 +21,10 @@ Public Class PublicEnums
         wfDataSourceExternal1 = 5
         wfDataSourceExternal2 = 6
         wfDataSourceExternal3 = 7
+        ' The names 009 (Sys.Document) reads the sources under.
+        DBUseObjects = wfDataSourceData
+        wfDataSourceMain = wfDataSourceData
+        wfDataSourceDBMain = wfDataSourceDocuments
     End Enum
 #End Region
     Enum wfEnumLogEventCategories

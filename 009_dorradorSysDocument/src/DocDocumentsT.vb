@@ -342,7 +342,7 @@ Public Class DocDocumentsT
 
             Else
                 Dim sImagePath As String = gsGetDBValue(oClientInfo, "ImagePath", "tsImages", _
-                        "ImageID=" & -lDocumentID, "", DBUseInternal)
+                        "ImageID=" & -lDocumentID, "", wfDataSourceSystem)
 
                 If Left(sImagePath, 1) <> "/" Then
                     sImagePath = "/images/" & sImagePath
@@ -847,7 +847,7 @@ Public Class DocDocumentsT
 
             sEntityName = gsGetDBValue(oClientInfo, "EntityName", "tsDocumentReferenceTypes", "TypeID=" & lRefType, "", DBUseObjects)
             sDBIndexField = gsGetDBValue(oClientInfo, "DBIndexField",
-                                     "tsEntities", "EntityName=" & gsStr2Sql(sEntityName), "", DBUseInternal)
+                                     "tsEntities", "EntityName=" & gsStr2Sql(sEntityName), "", wfDataSourceSystem)
 
             saRefToDelete = Split(sRefToDelete, ";")
             For lRefCounter = 0 To UBound(saRefToDelete)
@@ -1008,7 +1008,7 @@ Public Class DocDocumentsT
                 Return 0
             End If
 
-            sSize = gsGetDBValue(oClientInfo, "SizeKb", "tdDocumentBinary", "DocumentID=" & lPrivateDocID, "", DBUseDocuments)
+            sSize = gsGetDBValue(oClientInfo, "SizeKb", "tdDocumentBinary", "DocumentID=" & lPrivateDocID, "", wfDataSourceDocuments)
 
             If InStr(0, sSize, ".", False) > 0 Then
                 lSize = glCInt(Left(sSize, InStr(0, sSize, ".", False) - 1)) + 1

@@ -41,7 +41,7 @@ Public Class DocStorage
         ' rights on the new database.
         Dim sDBAccessKey = DataMethods.gsGetDBValue(oClientInfo, "DBAccessKey", "tsDatabases",
                                                     "DatabaseName=" & oClientInfo.oClientProperties.sCurrentDatabase.gs2Sql,
-                                                    dataSource:=wfEnumDataSources.wfDataSourceData)
+                                                    nDataSource:=wfEnumDataSources.wfDataSourceData)
 
         If sDBAccessKey.bIsNotNullOrEmpty() Then
           sDBAccessKey = XML.XmlFunctions.gsXMLDecrypt(sDBAccessKey, "<DB_ACCESS_KEY>")
@@ -69,10 +69,10 @@ Public Class DocStorage
 
           Dim sServer = DataMethods.gsGetDBValue(oClientInfo, "ServerName", "tsDatabases",
                                                  "DatabaseName=" & oClientInfo.oClientProperties.sCurrentDatabase.gs2Sql,
-                                                 dataSource:=wfEnumDataSources.wfDataSourceData)
+                                                 nDataSource:=wfEnumDataSources.wfDataSourceData)
           Dim sDBName = DataMethods.gsGetDBValue(oClientInfo, "DBName", "tsDatabases",
                                                  "DatabaseName=" & oClientInfo.oClientProperties.sCurrentDatabase.gs2Sql,
-                                                 dataSource:=wfEnumDataSources.wfDataSourceData)
+                                                 nDataSource:=wfEnumDataSources.wfDataSourceData)
 
           ' Connects to the client's own database on its recorded server, so CREATE DATABASE puts
           ' the documents database on that same server.
@@ -132,14 +132,14 @@ Public Class DocStorage
               " [DocumentData2] [image] NULL  " &
               ") ON [PRIMARY] TEXTIMAGE_ON [PRIMARY] "
 
-        DataMethods2.glDBExecuteNoTrans(oClientInfo, sQry, wfEnumDataSources.wfDataSourceData)
+        DataMethods2.glDBExecuteNoTrans(oClientInfo, sQry, wfEnumDataSources.wfDataSourceDocuments)
 
         ' Adds the clustered primary key on DocumentID after the table exists. WITH NOCHECK skips
         ' validating existing rows.
         sQry = "ALTER TABLE tdDocumentBinary WITH NOCHECK ADD " &
               "CONSTRAINT [PK_tdDocumentBinary] PRIMARY KEY  CLUSTERED " &
               "(    [DocumentID] )  ON [PRIMARY] "
-        DataMethods2.glDBExecuteNoTrans(oClientInfo, sQry, wfEnumDataSources.wfDataSourceData)
+        DataMethods2.glDBExecuteNoTrans(oClientInfo, sQry, wfEnumDataSources.wfDataSourceDocuments)
 
 
       End If
@@ -148,7 +148,7 @@ Public Class DocStorage
       ' The condition 1=2 returns no rows. The recordset is used only to probe which columns
       ' exist.
       Dim rs As Data.Recordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDocumentBinary",
-                     "1=2", wfEnumDataSources.wfDataSourceData)
+                     "1=2", nDataSource:=wfEnumDataSources.wfDataSourceDocuments)
 
       Try
         ' Reading a missing field throws, and the catch adds the column. DEFAULT(1) marks existing
@@ -161,7 +161,7 @@ Public Class DocStorage
               "ADD [TableVersion] [int] NOT NULL DEFAULT(1), " &
               " [DocumentData2] [image] NULL "
 
-        DataMethods2.glDBExecuteNoTrans(oClientInfo, sQry, wfEnumDataSources.wfDataSourceData)
+        DataMethods2.glDBExecuteNoTrans(oClientInfo, sQry, wfEnumDataSources.wfDataSourceDocuments)
       End Try
 
       Try
@@ -177,7 +177,7 @@ Public Class DocStorage
                         " LastAccessDate datetime NULL,  " &
                         " UsageType int NULL"
 
-        DataMethods2.glDBExecuteNoTrans(oClientInfo, sQry, wfEnumDataSources.wfDataSourceData)
+        DataMethods2.glDBExecuteNoTrans(oClientInfo, sQry, wfEnumDataSources.wfDataSourceDocuments)
       End Try
       Return True
     Catch ex As Exception
@@ -227,7 +227,7 @@ Public Class DocStorage
   ''' wfUser_.
   ''' </summary>
   Private Shared Function msGetDataBaseName(oClientInfo As ClientInfo) As String
-    Return "wfUserDocuments_" & StringFunctions.ReplaceFirst(oClientInfo.oClientProperties.sCurrentDatabase, "wfUser_")
+    Return "wfUserDocuments_" & StringFunctions.ReplaceFirst(oClientInfo.oClientProperties.sCurrentDatabase, "wfUser_", "")
   End Function
 
   ''' <summary>
@@ -270,7 +270,7 @@ Public Class DocStorage
     As Recordset
 
     ' Defaults the source to wfDocuments.
-    Return grsGetDocRecordset(oClientInfo, sWhereClause, wfEnumDataSources.wfDataSourceData)
+    Return grsGetDocRecordset(oClientInfo, sWhereClause, wfEnumDataSources.wfDataSourceDocuments)
   End Function
 
   ''' <summary>
@@ -507,7 +507,7 @@ Public Class DocStorage
 
     Dim oPubParams As New DynamicObject
     oPubParams.Prop("PrivateDocID") = lPrivateDocID
-    oPubParams.Prop("DataSource") = Data.PublicEnums.wfEnumDataSources.wfDataSourceData
+    oPubParams.Prop("DataSource") = Data.PublicEnums.wfEnumDataSources.wfDataSourceDocuments
 
 
     SysEvents.gbRaiseBeforeEventObject(oClientInfo, "DocStorage", "GetDocumentDataSource", "", oPubParams)

@@ -25,23 +25,23 @@ Public Class UsageTypeMethods
     ' Empty or non-date values add no condition.
     If oParams.sProp("txtDateFrom", "").Length > 0 And
     DataTypeFunctions.IsDate(oParams.sProp("txtDateFrom", "")) Then
-      sClause = sClause.gsClauseAnd(sDBAlias & "CreationDate>=" & oParams.dtProp("txtDateFrom").gsDateTime2Sql)
+      sClause = sClause.gsClauseAnd(sDBAlias & "CreationDate>=" & DataTools.gsDateTime2Sql(oParams.dtProp("txtDateFrom")))
     End If
 
     If oParams.sProp("txtDateTo", "").Length > 0 And
     DataTypeFunctions.IsDate(oParams.sProp("txtDateTo", "")) Then
       ' The upper bound is the next midnight and exclusive, so the whole To day is included.
-      sClause = sClause.gsClauseAnd(sDBAlias & "CreationDate<" & oParams.dtProp("txtDateTo").AddDays(1).gsDateTime2Sql)
+      sClause = sClause.gsClauseAnd(sDBAlias & "CreationDate<" & DataTools.gsDateTime2Sql(oParams.dtProp("txtDateTo").AddDays(1)))
     End If
 
     If oParams.sProp("txtLastAccessDateFrom", "").Length > 0 And
     DataTypeFunctions.IsDate(oParams.sProp("txtLastAccessDateFrom", "")) Then
-      sClause = sClause.gsClauseAnd(sDBAlias & "LastAccessDate>=" & oParams.dtProp("txtLastAccessDateFrom").gsDateTime2Sql)
+      sClause = sClause.gsClauseAnd(sDBAlias & "LastAccessDate>=" & DataTools.gsDateTime2Sql(oParams.dtProp("txtLastAccessDateFrom")))
     End If
 
     If oParams.sProp("txtLastAccessDateTo", "").Length > 0 And
     DataTypeFunctions.IsDate(oParams.sProp("txtLastAccessDateTo", "")) Then
-      sClause = sClause.gsClauseAnd(sDBAlias & "LastAccessDate<" & oParams.dtProp("txtLastAccessDateTo").AddDays(1).gsDateTime2Sql)
+      sClause = sClause.gsClauseAnd(sDBAlias & "LastAccessDate<" & DataTools.gsDateTime2Sql(oParams.dtProp("txtLastAccessDateTo").AddDays(1)))
     End If
 
 

@@ -1,6 +1,6 @@
 namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
 {
-    class PublicEnums
+    class PublicEnums : dorrador.Sys.Data.PublicEnums
     {
         public enum wfEnumSEPAAdviceTypes
         {

@@ -272,7 +272,7 @@ INNER JOIN tdCustomers s ON m.CustomerID=s.CustomerID";
 						// numbers are added to the totals only if exactly one row was updated.
 						// Otherwise the run stops even when errors are to be ignored.
 						if (DataMethods2.glDBUpdate(oClientInfo, "tdDebitAdviceBatchPos", "SumPosID=" + oDynSumPos.get_lProp("PosID", 0), "PosID=" + rsDebitAdviceBatchPos["PosID"].lValue) == 1) {
-							oDynSumPos.set_Prop("DebitAdviceAmount", oDynSumPos.get_cProp("DebitAdviceAmount", 0) + decAmount);
+							oDynSumPos.set_Prop("DebitAdviceAmount", oDynSumPos["DebitAdviceAmount", 0] + decAmount);
 							oDynSumPos.set_Prop("DebitAdviceDesc", oDynSumPos.get_sProp("DebitAdviceDesc", "") + ", " + sPaymentDesc);
 							oDynSumPos.set_Prop("OpenItemNr", oDynSumPos.get_sProp("OpenItemNr", "") + ", " + sOpenItemNr);
 						}
@@ -290,7 +290,7 @@ INNER JOIN tdCustomers s ON m.CustomerID=s.CustomerID";
 						// as one advice before it is replaced.
 						if (oDynSumPos.get_lProp("PosID", 0) != 0) {
 							vDebitAdviceDescs[0] = oDynSumPos.get_sProp("DebitAdviceDesc", "");
-							decAmount = oDynSumPos.get_cProp("DebitAdviceAmount", 0.0M);
+							decAmount = oDynSumPos["DebitAdviceAmount", 0.0M];
 							oAdvices.addAdvice(
                                 oDynSumPos.get_sProp("BankAccountOwner", ""),
                                 oDynSumPos.get_sProp("BankIBAN", ""),
@@ -351,7 +351,7 @@ INNER JOIN tdCustomers s ON m.CustomerID=s.CustomerID";
                             oDynSumPos.get_sProp("BankIBAN", ""),
                             oDynSumPos.get_sProp("BankBIC", ""),
 							vDebitAdviceDescs, 
-							oDynSumPos.get_cProp("DebitAdviceAmount", 0.0M),
+							oDynSumPos["DebitAdviceAmount", 0.0M],
                             oDynSumPos.get_sProp("SEPAMandat", ""),
                             oDynSumPos.get_dtProp("SEPADate", DateTime.MinValue),
                             oDynSumPos.get_lProp("SEPASequenceType", 0),
@@ -359,7 +359,7 @@ INNER JOIN tdCustomers s ON m.CustomerID=s.CustomerID";
                            );
 				if (!oAdvices.isValid())
 				{
-					oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "SEPA: Die Lastschriftposition ist ungültig.") + " " + oDynSumPos.get_sProp("CustomerNumber", "") + "/" + oDynSumPos.get_cProp("DebitAdviceAmount", 0.0M) + "/" + vDebitAdviceDescs[0] + " " + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, oAdvices.getErrorText()));
+					oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "SEPA: Die Lastschriftposition ist ungültig.") + " " + oDynSumPos.get_sProp("CustomerNumber", "") + "/" + oDynSumPos["DebitAdviceAmount", 0.0M] + "/" + vDebitAdviceDescs[0] + " " + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, oAdvices.getErrorText()));
 					oDyn.set_Prop("Error", true);
 					if (!bIgnoreErrors) {
 						bCancel = true;

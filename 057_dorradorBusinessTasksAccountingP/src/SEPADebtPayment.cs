@@ -238,7 +238,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
                         // the update does not hit exactly one row, the batch stops.
                         if (DataMethods2.glDBUpdate(oClientInfo, "tdPaymentDebtBatchPos", "SumPosID=" + oDynSumPos.get_lProp("PosID", 0), "PosID=" + rs["PosID"].lValue) == 1)
                         {
-                            oDynSumPos.set_Prop("PaymentAmount", oDynSumPos.get_cProp("PaymentAmount", 0) + cPaymentAmount);
+                            oDynSumPos.set_Prop("PaymentAmount", oDynSumPos["PaymentAmount", 0] + cPaymentAmount);
                             // The remittance texts are joined with "," and the item numbers with
                             // ", ". Only the text length is checked in mode 1, because the comma
                             // adds one character.
@@ -259,7 +259,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
                         if (oDynSumPos.get_lProp("PosID", 0) != 0)
                         {
                             arPaymentDesc[0] = oDynSumPos.get_sProp("PaymentDesc", "");
-                            cPaymentAmount = oDynSumPos.get_cProp("PaymentAmount", 0);
+                            cPaymentAmount = oDynSumPos["PaymentAmount", 0];
                             oSEPA.addPayment(oDynSumPos.get_sProp("BankAccountOwner", ""),
                                             oDynSumPos.get_sProp("BankIBAN", ""),
                                             oDynSumPos.get_sProp("BankBIC", ""),
@@ -297,10 +297,10 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
                 oSEPA.addPayment(oDynSumPos.get_sProp("BankAccountOwner", ""),
                                 oDynSumPos.get_sProp("BankIBAN", ""),
                                 oDynSumPos.get_sProp("BankBIC", ""),
-                                arPaymentDesc, -1 * oDynSumPos.get_cProp("PaymentAmount", 0), oDynSumPos.get_sProp("OpenItemNr", ""));
+                                arPaymentDesc, -1 * oDynSumPos["PaymentAmount", 0], oDynSumPos.get_sProp("OpenItemNr", ""));
                 if (!oSEPA.isValid())
                 {
-                    oClientInfo.oErrors.bAdd(myf.Dictionary.gsTranslate(oClientInfo, "SEPA: Die Zahlungsposition ist ungültig.") + " " + oDynSumPos.get_sProp("CustomerNumber", "") + "/" + DataTypeFunctions.gsCStr(-1 * oDynSumPos.get_cProp("PaymentAmount", 0)) + "/" + arPaymentDesc[0] + StringFunctions.vbCrLf() + myf.Dictionary.gsTranslate(oClientInfo, oSEPA.getErrorText()));
+                    oClientInfo.oErrors.bAdd(myf.Dictionary.gsTranslate(oClientInfo, "SEPA: Die Zahlungsposition ist ungültig.") + " " + oDynSumPos.get_sProp("CustomerNumber", "") + "/" + DataTypeFunctions.gsCStr(-1 * oDynSumPos["PaymentAmount", 0]) + "/" + arPaymentDesc[0] + StringFunctions.vbCrLf() + myf.Dictionary.gsTranslate(oClientInfo, oSEPA.getErrorText()));
                     o.set_Prop("Error", true);
                     bCancel = true;
                     return;

@@ -257,7 +257,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
             // count other than 1 cancels.
             if (DataMethods2.glDBUpdate(oClientInfo, "tdPaymentBatchPos", "SumPosID=" + oDynSumPos.get_lProp("PosID", 0), "PosID=" + rsSource["PosID"].lValue) == 1)
             {
-              oDynSumPos.set_Prop("PaymentAmount", oDynSumPos.get_cProp("PaymentAmount", decimal.Zero) + cPaymentAmount);
+              oDynSumPos.set_Prop("PaymentAmount", oDynSumPos["PaymentAmount", decimal.Zero] + cPaymentAmount);
               // Descriptions and item numbers are joined with ", ", e.g. "R1" then "R2" gives "R1,
               // R2".
               oDynSumPos.set_Prop("PaymentDesc", oDynSumPos.get_sProp("PaymentDesc", "") + ", " + sDesc);
@@ -278,7 +278,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
             if (oDynSumPos.get_lProp("PosID", 0) != 0)
             {
               asPayDesc[0] = oDynSumPos.get_sProp("PaymentDesc", "");
-              cPaymentAmount = oDynSumPos.get_cProp("PaymentAmount", decimal.Zero);
+              cPaymentAmount = oDynSumPos["PaymentAmount", decimal.Zero];
               string sOpenItemNr2 = oDynSumPos.get_sProp("OpenItemNr", "");
 
               oSEPAPayments.addPayment(oDynSumPos.get_sProp("BankAccountOwner", ""), oDynSumPos.get_sProp("BankIBAN", ""), oDynSumPos.get_sProp("BankBIC", ""), asPayDesc, cPaymentAmount, sOpenItemNr2);
@@ -324,11 +324,11 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
       if (bCombineOpenItems == true)
       {
         asPayDesc[0] = oDynSumPos.get_sProp("PaymentDesc", "");
-        oSEPAPayments.addPayment(oDynSumPos.get_sProp("BankAccountOwner", ""), oDynSumPos.get_sProp("BankIBAN", ""), oDynSumPos.get_sProp("BankBIC", ""), asPayDesc, oDynSumPos.get_cProp("PaymentAmount", decimal.Zero), oDynSumPos.get_sProp("OpenItemNr", ""));
+        oSEPAPayments.addPayment(oDynSumPos.get_sProp("BankAccountOwner", ""), oDynSumPos.get_sProp("BankIBAN", ""), oDynSumPos.get_sProp("BankBIC", ""), asPayDesc, oDynSumPos["PaymentAmount", decimal.Zero], oDynSumPos.get_sProp("OpenItemNr", ""));
 
         if (oSEPAPayments.isValid() == false)
         {
-          oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "SEPA: Die Zahlungsposition ist ungültig.") + " " + oDynSumPos.get_sProp("SupplierNumber", "") + "/" + oDynSumPos.get_cProp("PaymentAmount", decimal.Zero) + "/" + asPayDesc[0] + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, oSEPAPayments.getErrorText()));
+          oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "SEPA: Die Zahlungsposition ist ungültig.") + " " + oDynSumPos.get_sProp("SupplierNumber", "") + "/" + oDynSumPos["PaymentAmount", decimal.Zero] + "/" + asPayDesc[0] + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, oSEPAPayments.getErrorText()));
           oPaymentParams.set_Prop("Error", true);
           bCancel = true;
           return;

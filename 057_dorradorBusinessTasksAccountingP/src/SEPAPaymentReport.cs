@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
       return "";
     }
 
-    public string gsGetRptInfoString(ClientInfo oClientInfo , string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+    public string gsGetRptInfoString(ClientInfo oClientInfo , string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
     {
       int lBatchID = mlGetBatchID(oClientInfo, sParams);
 
@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
     {
       clsRptHeader oHeader = new clsRptHeader();
       // A single column taking the whole body text.
-      oHeader.gAddItem("*", "", PublicEnums.wfEnumAligns.Auto, "", 0);
+      oHeader.gAddItem("*", "", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
 
       return oHeader;
     }

@@ -38,7 +38,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
         {
             dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader oRptHeader = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader();
 
-            oRptHeader.gAddItem("*", "", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.eAlLeft, "", 0);
+            oRptHeader.gAddItem("*", "", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
 
             return oRptHeader;
         }

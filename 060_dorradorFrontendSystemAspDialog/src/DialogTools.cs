@@ -102,7 +102,7 @@ namespace dorrador.FrontendSystem.AspDialog
 
                             switch (rsXmlDialogs["ActionType"].lValue)
                             {
-                                case (long)PublicEnums.wfEnumActionType.wfFile:
+                                case (int)PublicEnums.wfEnumActionType.wfFile:
 
                                     oCustomXmlDoc = new XmlDocument();
                                     if (!oCustomXmlDoc.load(oClientInfo.sAppPath  + rsXmlDialogs["ActionSource"].sValue))
@@ -116,7 +116,7 @@ namespace dorrador.FrontendSystem.AspDialog
                                     oCustomXmlDoc = null;
 
                                     break;
-                                case (long)PublicEnums.wfEnumActionType.wfCode:
+                                case (int)PublicEnums.wfEnumActionType.wfCode:
 
                                     sNewContent = rsXmlDialogs["ActionSource"].sValue;
                                     // Root tags are stripped so that the parts can be concatenated
@@ -157,7 +157,7 @@ namespace dorrador.FrontendSystem.AspDialog
 
                                     switch (rsCustomXmlDialogs["ActionType"].lValue)
                                     {
-                                        case (long)PublicEnums.wfEnumActionType.wfFile:
+                                        case (int)PublicEnums.wfEnumActionType.wfFile:
 
                                             oCustomXmlDoc = new XmlDocument();
                                             if (!oCustomXmlDoc.load(oClientInfo.sAppPath + rsCustomXmlDialogs["ActionSource"].sValue))
@@ -172,7 +172,7 @@ namespace dorrador.FrontendSystem.AspDialog
                                             oCustomXmlDoc = null;
 
                                             break;
-                                        case (long)PublicEnums.wfEnumActionType.wfCode:
+                                        case (int)PublicEnums.wfEnumActionType.wfCode:
 
                                             // ReplaceDialog on a nested part clears everything
                                             // merged so far, including the parent part. This is

@@ -5,6 +5,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Document;
 using dorrador.FrontendSystem.AspReports;
+using static dorrador.FrontendSystem.AspReports.SmartReportTools;
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes
 {

@@ -9,6 +9,7 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Document;
 using dorrador.FrontendSystem.AspTools;
 using Spire.Barcode;
+using static dorrador.FrontendSystem.AspReports.SmartReportTools;
 
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes

@@ -6,6 +6,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.FrontendSystem.AspReports;
+using static dorrador.FrontendSystem.AspReports.SmartReportTools;
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes
 {

@@ -8,6 +8,7 @@ using dorrador.FrontendSystem;
 using dorrador.FrontendSystem.AspDialog;
 using dorrador.FrontendSystem.DataView;
 using dorrador.Sys.Xml;
+using static dorrador.FrontendSystem.AspReports.SmartReportTools;
 
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes

@@ -4,6 +4,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Document;
+using static dorrador.FrontendSystem.AspReports.SmartReportTools;
 
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes

@@ -4,6 +4,7 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Document;
 using dorrador.Sys.Main;
 using dorrador.FrontendSystem.AspReports;
+using static dorrador.FrontendSystem.AspReports.SmartReportTools;
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes
 {

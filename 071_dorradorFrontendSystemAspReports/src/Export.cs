@@ -2,10 +2,11 @@ namespace dorrador.FrontendSystem.AspReports
 {
     using System;
     using dorrador.Sys.Data;
+    using PublicEnums = dorrador.Sys.Data.PublicEnums;
     using dorrador.Sys.Main;
     using dorrador.Sys.Tools;
     using dorrador.Sys.Xml;
-    using SmartReportTools;
+    using static SmartReportTools;
 
     public class Export
     {

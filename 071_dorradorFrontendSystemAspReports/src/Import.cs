@@ -4,6 +4,7 @@ using System.Text;
 using dorrador.Sys.Xml;
 using dorrador.Sys;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using System.Xml;
 using dorrador.Sys.Main;

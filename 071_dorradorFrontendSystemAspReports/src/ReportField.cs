@@ -53,7 +53,7 @@ namespace dorrador.FrontendSystem.AspReports
         {
             get
             {
-                return bHTMLContainsFF && SplittingType != wfFieldSplittingType.Ignore;
+                return bHTMLContainsFF && SplittingType != wfFieldSplittingType.None;
             }
         }
         public bool SetHeightInStyle
@@ -194,7 +194,7 @@ namespace dorrador.FrontendSystem.AspReports
                 // A cCalculatedTop of 0 means none was computed, so the designed top is used
                 // instead. The same rule applies in sPositionStyle and in FieldContent.
                 cRetVal += this.cCalculatedTop > 0 ? this.cCalculatedTop : this.cTop;
-                cRetVal += this.HeightType == wfFieldHeightType.FixedHeight ? cHeight : this.cCalculatedHeight;
+                cRetVal += this.HeightType == wfFieldHeightType.Fix ? cHeight : this.cCalculatedHeight;
             }
 
             return cRetVal;
@@ -207,7 +207,7 @@ namespace dorrador.FrontendSystem.AspReports
                 var styles = "overflow:hidden;position:absolute;left:" + mcLeft.gsToCm() + ";width:" + mcWidth.gsToCm() + ";z-index:" + mlFieldLevel.ToString() + ";";
                 // Fixed height and design mode get a real CSS height. Otherwise an x-height
                 // placeholder is written, which mReplaceHeight later replaces.
-                if (this.HeightType == wfFieldHeightType.FixedHeight || this.bDesignModues == true)
+                if (this.HeightType == wfFieldHeightType.Fix || this.bDesignModues == true)
                     styles += "height:" + mcHeight.gsToCm() + ";";
                 else
                     styles += "x-height:" + this.cCalculatedHeight.gsToCm() + ";";
@@ -585,7 +585,7 @@ namespace dorrador.FrontendSystem.AspReports
             string sReplacement = @"<div>&nbsp;<br />";
             // A fixed-height field is not changed. For growing fields, an empty line at the start
             // of a div gets a non-breaking space, so its height is measured.
-            if (this.HeightType != wfFieldHeightType.FixedHeight)
+            if (this.HeightType != wfFieldHeightType.Fix)
             {
                 foreach (string baddy in baddies)
                     sHTML = System.Text.RegularExpressions.Regex.Replace(sHTML, baddy, sReplacement, System.Text.RegularExpressions.RegexOptions.IgnoreCase);

@@ -62,7 +62,7 @@ namespace dorrador.FrontendSystem.AspReports
         {
             get
             {
-                return oFields.Exists(new System.Predicate<dorrador.FrontendSystem.AspReports.ReportField>((dorrador.FrontendSystem.AspReports.ReportField x) => x.SplittingType != wfFieldRowSplittingType.NoFieldSplitting));
+                return oFields.Exists(new System.Predicate<dorrador.FrontendSystem.AspReports.ReportField>((dorrador.FrontendSystem.AspReports.ReportField x) => x.SplittingType != wfFieldSplittingType.None));
             }
         }
         /// <summary>
@@ -72,7 +72,7 @@ namespace dorrador.FrontendSystem.AspReports
         {
             get
             {
-                return oFields.Exists(new System.Predicate<dorrador.FrontendSystem.AspReports.ReportField>((dorrador.FrontendSystem.AspReports.ReportField x) => x.bHTMLContainsFF && x.SplittingType != wfFieldRowSplittingType.NoFieldSplitting));
+                return oFields.Exists(new System.Predicate<dorrador.FrontendSystem.AspReports.ReportField>((dorrador.FrontendSystem.AspReports.ReportField x) => x.bHTMLContainsFF && x.SplittingType != wfFieldSplittingType.None));
             }
         }
         public bool bHasDynamicFieldHeights
@@ -495,9 +495,9 @@ namespace dorrador.FrontendSystem.AspReports
 
                 // The variable is always cleared first, so parameters from an earlier section do
                 // not carry over. In design mode it stays empty.
-                moClientInfo.Config.ClearVariable("ReportParams");
+                ClientValues.gbClearClientValue(moClientInfo, "ReportParams");
                 if (this.oReport.bDesignMode == false)
-                    moClientInfo.Config.WriteVariable("ReportParams", sParams);
+                    ClientValues.gbSetClientValue(moClientInfo, "ReportParams", sParams);
 
                 if (oDataView.bInit(moClientInfo, lDataViewID))
                 {
@@ -525,7 +525,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                 // The source info is set even when loading failed.
                 this.msDataSourceInfo = "DataView, ";
-                this.msDataSourceInfo += string.IsNullOrEmpty(oDataView.sConfigName) ? "" : oDataView.sConfigName;
+                this.msDataSourceInfo += string.IsNullOrEmpty(oDataView.sUserDataViewDesc) ? "" : oDataView.sUserDataViewDesc;
             }
             else if (this.DatasourceType == wfReportDataSourceTypes.ReportDataSource)
             {
@@ -811,7 +811,7 @@ namespace dorrador.FrontendSystem.AspReports
                 if (this.SectionType == dorrador.FrontendSystem.AspReports.wfReportSectionTypes.Position)
                     osReport.bAppend(" BGColor=\"" + sColor + "\" ");
                 osReport.bAppend(" SectionID=\"" + lSectionID + "\" ");
-                osReport.bAppend(" SectionDesc=\"" + sSectionDesc.HtmlEncode() + "\" ");
+                osReport.bAppend(" SectionDesc=\"" + System.Web.HttpUtility.HtmlEncode(sSectionDesc) + "\" ");
                 osReport.bAppend(" SectionHeight=\"" + cSectionHeightInMM.ToString().Replace(",", ".") + "\" ");
                 if (this.SectionType == dorrador.FrontendSystem.AspReports.wfReportSectionTypes.LastPageFooter ||
                     this.SectionType == dorrador.FrontendSystem.AspReports.wfReportSectionTypes.PageFooter)
@@ -876,7 +876,7 @@ namespace dorrador.FrontendSystem.AspReports
                         if (string.IsNullOrWhiteSpace(oReport.oUserParams.get_sProp("OrderCarrier", "")))
                             sHTML = string.Empty;
                         else
-                            sHTML = sHTML.Replace("$OrderCarrier$", oReport.oUserParams.get_cProp("OrderCarrier", 0.0M).gsFormatNumber(2));
+                            sHTML = sHTML.Replace("$OrderCarrier$", oReport.oUserParams["OrderCarrier", 0.0M].gsFormatNumber(2));
                 }
 
                 // bForceHeight applies to one draw only and is cleared after use. SetHeightInStyle

@@ -4,6 +4,7 @@ namespace dorrador.FrontendSystem.AspReports
 
     using System;
     using dorrador.Sys.Data;
+    using PublicEnums = dorrador.Sys.Data.PublicEnums;
     using dorrador.Sys.Tools;
     using dorrador.Sys.Main;
 

@@ -67,7 +67,7 @@ namespace dorrador.FrontendSystem.AspReports
                     }
                     else
                     {
-                        oProp.vntValue = this.oAggregationValues.get_cProp(oProp.sName) + SmartReportTools.DataTools.gcGetRSValue(rs, oProp.sName, oSection);
+                        oProp.vntValue = this.oAggregationValues[oProp.sName] + SmartReportTools.DataTools.gcGetRSValue(rs, oProp.sName, oSection);
                     }
                 }
 

@@ -1,8 +1,9 @@
-using dorrador.FrontendApp.Print;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
-using SmartReportTools;
+using dorrador.Sys.Print.PdfDocument;
+using static dorrador.FrontendSystem.AspReports.SmartReportTools;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -83,7 +84,7 @@ namespace dorrador.FrontendSystem.AspReports
                 if (mrsMainDataFirstRecord == null)
                 {
                     if (rsMainData != null)
-                        mrsMainDataFirstRecord = DataTools.grsCopyRecordset(rsMainData, 0, 1);
+                        mrsMainDataFirstRecord = Sys.Data.DataTools.grsCopyRecordset(rsMainData, 0, 1);
                 }
 
                 return mrsMainDataFirstRecord;
@@ -431,7 +432,7 @@ namespace dorrador.FrontendSystem.AspReports
             String sHMTL = gsGetHTML(true);
 
 
-            PDFDocument oDocument = FrontendApp.Print.ToolFunctions.goGetSmartReportPDF(oClientInfo, sHMTL, lReportID,
+            PDFDocument oDocument = (PDFDocument)SmartReportFunctions.goCallPrintTools("goGetSmartReportPDF", oClientInfo, sHMTL, lReportID,
                                                                                       lOrderType, lOrderID);
 
             var oEventData = new DynamicObject();
@@ -462,7 +463,7 @@ namespace dorrador.FrontendSystem.AspReports
         public String gsServerPrint(int lOrderType, int lOrderID)
         {
             //jetzt wird der druck veranlasst
-            return FrontendApp.Print.ToolFunctions.gsCreateServerPrintSmartReport(oClientInfo, lReportID, gsGetHTML(), lOrderType, lOrderID);
+            return (string)SmartReportFunctions.goCallPrintTools("gsCreateServerPrintSmartReport", oClientInfo, lReportID, gsGetHTML(), lOrderType, lOrderID);
         }
 
         #endregion
@@ -541,7 +542,7 @@ namespace dorrador.FrontendSystem.AspReports
                     sReport = sReport.Substring(0, idxStartField) + sReport.Substring(idxEndField);
                 }
                 else
-                    sReport = sReport.Replace("$OrderCarrier$", oUserParams.get_cProp("OrderCarrier", 0m).gsFormatNumber(2));
+                    sReport = sReport.Replace("$OrderCarrier$", oUserParams["OrderCarrier", 0m].gsFormatNumber(2));
             }
 
             oReportPage.SetContent(sReport);

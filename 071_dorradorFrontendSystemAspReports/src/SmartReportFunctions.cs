@@ -13,6 +13,16 @@ namespace dorrador.FrontendSystem.AspReports
 {
     public class SmartReportFunctions
     {
+        /// <summary>
+        /// Calls a shared function of FrontendApp.Print's ToolFunctions by name: that part builds on
+        /// this one, so this one reaches it at run time, as the program reaches its parts.
+        /// </summary>
+        internal static object goCallPrintTools(string sFunction, params object[] aArgs)
+        {
+            return Type.GetType("dorrador.FrontendApp.Print.ToolFunctions, dorrador.FrontendApp.Print", true).InvokeMember(sFunction,
+                System.Reflection.BindingFlags.InvokeMethod | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Static, null, null, aArgs);
+        }
+
         public static string gsCreateSmartReportServerPrint(ClientInfo oClientInfo, int lReportID, string sXmlParams)
         {
             return gsCreateSmartReportServerPrint(oClientInfo, lReportID, sXmlParams, 0, 0);

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using dorrador.Sys;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
@@ -21,7 +22,7 @@ namespace dorrador.FrontendSystem.AspReports
         {
             string sErrorDetails = string.Empty;
 
-            if (Sys.Main.EntitiesT.gbDeleteEntity(oClientInfo, "SmartReports", lSmartReportID, out sErrorDetails) == false)
+            if (Sys.Main.EntitiesT.gbDeleteEntity(oClientInfo, "SmartReports", lSmartReportID, ref sErrorDetails) == false)
             {
                 oClientInfo.oErrors.bAdd(sErrorDetails);
                 return (false);
@@ -120,7 +121,7 @@ namespace dorrador.FrontendSystem.AspReports
                 return false;
             }
 
-            DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oDyn, oRs, "ReportID", out sUpdateExpression);
+            DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oDyn, oRs, "ReportID", ref sUpdateExpression);
             if (string.IsNullOrEmpty(sUpdateExpression) == false)
             {
                 if (Data.DataMethods2.glDBUpdatePQ(oClientInfo, "tdSmartReports",
@@ -166,7 +167,7 @@ namespace dorrador.FrontendSystem.AspReports
                  return 0;
             }
 
-            DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oDynValues, rsSettings, "SettingID,ReportID", out sUpdateExpression);
+            DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oDynValues, rsSettings, "SettingID,ReportID", ref sUpdateExpression);
 
             if (!String.IsNullOrEmpty(sUpdateExpression))
                 DataMethods2.glDBUpdate(oClientInfo, "tdSmartReportPageSettings", sUpdateExpression, "SettingID=" + lSettingID.ToString());
@@ -324,7 +325,7 @@ namespace dorrador.FrontendSystem.AspReports
                     return false;
                 }
 
-                if (DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oDyn, oRs, "FormatID,ReportID", out sUpdateExpression) == false)
+                if (DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oDyn, oRs, "FormatID,ReportID", ref sUpdateExpression) == false)
                 {
                     oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern einer Formateinstellung"));
                     return false;
@@ -679,7 +680,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                             string sDecimalSeperator = Sys.Tools.StringFunctions.Mid(Convert.ToString(.1), 2, 1);
                             oDyn.set_Prop(oProp.sName, oDyn.get_sProp(oProp.sName, "").Replace(".", sDecimalSeperator));
-                            oDyn.set_Prop(oProp.sName, DataTypeFunctions.gcRound(oDyn.get_cProp(oProp.sName, 0), 4));
+                            oDyn.set_Prop(oProp.sName, DataTypeFunctions.gcRound(oDyn[oProp.sName, 0], 4));
                             break;
                     }
                 }
@@ -692,7 +693,7 @@ namespace dorrador.FrontendSystem.AspReports
                         oDyn.set_Prop("Invert", 0);
                 }
 
-                DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oDyn, rsField, "FieldID", out sUpdateExpression);
+                DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oDyn, rsField, "FieldID", ref sUpdateExpression);
                 if (string.IsNullOrEmpty(sUpdateExpression) == false)
                 {
                     if (Data.DataMethods2.glDBUpdatePQ(oClientInfo, "tdSmartReportFields",
@@ -1124,7 +1125,7 @@ namespace dorrador.FrontendSystem.AspReports
                     {
                         case "SectionHeight":
                             oDyn.set_Prop(oProp.sName, oDyn.get_sProp(oProp.sName, "").Replace(".", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator));
-                            oDyn.set_Prop(oProp.sName, DataTypeFunctions.gcRound(oDyn.get_cProp(oProp.sName, 0), 4));
+                            oDyn.set_Prop(oProp.sName, DataTypeFunctions.gcRound(oDyn[oProp.sName, 0], 4));
                             break;
 
                         case "IsMainDataSource":
@@ -1137,7 +1138,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                 }
 
-                DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oDyn, rsSection, "SectionID", out sUpdateExpression);
+                DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oDyn, rsSection, "SectionID", ref sUpdateExpression);
                 if (string.IsNullOrEmpty(sUpdateExpression) == false)
                 {
                     if (Data.DataMethods2.glDBUpdatePQ(oClientInfo, "tdSmartReportSections",
@@ -1529,7 +1530,7 @@ namespace dorrador.FrontendSystem.AspReports
                 string sFields = string.Empty;
                 string sValues = string.Empty;
                 if (DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oDynValues, DataMethods.grsGetDBRecordset(oClientInfo, "Top 1 *", "tdSmartReportShowConditions", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData),
-                                            string.Empty, out sFields, out sValues) == false)
+                                            string.Empty, ref sFields, ref sValues) == false)
                 {
                     oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Kopieren einer Anzeigebedingung"));
                     return 0;
@@ -1563,7 +1564,7 @@ namespace dorrador.FrontendSystem.AspReports
                         oDynValues.set_Prop("CombinationConditionID", glCopyShowCondition(oClientInfo, oDynValues.get_lProp("CombinationConditionID", 0), lTargetReportID));
 
                     if (DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oDynValues, DataMethods.grsGetDBRecordset(oClientInfo, "TOP 1 *", "tdSmartReportShowConditionCombinations", "", "", "",
-                        PublicEnums.wfEnumDataSources.wfDataSourceData), ("ConditionType"), out sFields, out sValues) == false)
+                        PublicEnums.wfEnumDataSources.wfDataSourceData), ("ConditionType"), ref sFields, ref sValues) == false)
                     {
                         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Kopieren einer Kombinations-Bedingung"));
                         return 0;
@@ -1600,7 +1601,7 @@ namespace dorrador.FrontendSystem.AspReports
                     "ConditionID=" + lConditionID.ToString(),"", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 string sUpdateExpression = string.Empty;
-                DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oDynValues, oRsCondition, "ConditionID, ConditionType, ReportID", out sUpdateExpression);
+                DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oDynValues, oRsCondition, "ConditionID, ConditionType, ReportID", ref sUpdateExpression);
                 if (string.IsNullOrEmpty(sUpdateExpression))
                     return true;
                 
@@ -1900,7 +1901,7 @@ namespace dorrador.FrontendSystem.AspReports
                     return sDataCodeInternal;
 
                 // -- Resolve DataFunction $SQL$
-                var oDataFunction = new FrontendApp.Print.DataFunctions();
+                dynamic oDataFunction = BasicFunctions.CreateObject("dorrador.FrontendApp.Print", "dorrador.FrontendApp.Print.DataFunctions");
                 if (!oDataFunction.gbInit(oClientInfo, "SmartReports", 0))
                 {
                     bError = true;
@@ -1950,7 +1951,7 @@ namespace dorrador.FrontendSystem.AspReports
                     sResult = sResult.Insert(lStartIndex, Dictionary.gsTranslateUserLanguage(oClientInfo, sPlaceholder, sLanguage) );
                 }
 
-                sResult = FrontendApp.Print.ToolFunctions.gsCheckConditions(oClientInfo, sResult);
+                sResult = (string)SmartReportFunctions.goCallPrintTools("gsCheckConditions", oClientInfo, sResult);
 
                 return sResult;
             }
@@ -2469,7 +2470,7 @@ namespace dorrador.FrontendSystem.AspReports
                             lFieldCount++;
 
                             if (oReferenceHeader != null && lFieldCount < lReferenceHeaderCount)
-                                sFieldDesc = (oReferenceHeader.gcolGetItems().get_Item(lFieldCount) as BusinessTasks.Reporting.wfIRptInterface.clsRptHeaderItem).sDesc;
+                                sFieldDesc = (oReferenceHeader.gcolGetItems()[lFieldCount] as BusinessTasks.Reporting.wfIRptInterface.clsRptHeaderItem).sDesc;
 
                             if (string.IsNullOrEmpty(sFieldDesc))
                                 sFieldDesc = "[Feld: " + i.ToString() + " ]";
@@ -2747,7 +2748,7 @@ namespace dorrador.FrontendSystem.AspReports
                                 oDyn.set_Prop("DataField", sColumn);
                                 oDyn.set_Prop("Recordset", rs);
                                 SysEvents.gbRaiseBeforeEventObject(oSection.oReport.oClientInfo, "SmartReportField", "GetDataValue", "", oDyn);
-                                cResult = oDyn.get_cProp("Value", 0);
+                                cResult = oDyn["Value", 0];
                             }
                         }
                     }
@@ -3000,7 +3001,7 @@ namespace dorrador.FrontendSystem.AspReports
                                                                 "tdAttributes INNER JOIN tdAttributeTargets ON tdAttributeTargets.AttributeName " +
                                                                 "= tdAttributes.AttributeName " +
                                                                 "AND tdAttributeTargets.AttributeEntity = " + lEntityID.ToString(), "",
-                                                                "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                                "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (oAttributes.EOF)
                     return false;
@@ -3138,10 +3139,10 @@ namespace dorrador.FrontendSystem.AspReports
                 { 
                     case SmartReportPermissions.ReadPermission:
                         return Sys.Permissions.ItemApprovals.gbCheckItemPermission(oClientInfo, 6250,
-                                    lReportID, Sys.Permissions.Permissions.wfEnumPermissions.wfePmRead);
+                                    lReportID, Sys.Permissions.Permissions.wfEnumPermissions.wfPermissionReadOnly);
                     case SmartReportPermissions.WritePermission:
                         return Sys.Permissions.ItemApprovals.gbCheckItemPermission(oClientInfo, 6250,
-                                   lReportID, Sys.Permissions.Permissions.wfEnumPermissions.wfePmWrite);
+                                   lReportID, Sys.Permissions.Permissions.wfEnumPermissions.wfPermissionAllowed);
                 }
 
                 return false;

@@ -59,4 +59,27 @@ public enum wfReportSectionTypes : short
     Position = 7,
     PositionFoot = 8
 }
+
+/// <summary>
+/// tdSmartReportShowConditions.CombinationType, ValueType and CompareValueSource. A compare value
+/// source of 0 is the compare value itself.
+/// </summary>
+public enum ConditionCombinationType : short
+{
+    And = 0,
+    Or = 1
+}
+
+public enum ConditionValueType : short
+{
+    DataFields = 0,
+    SystemParameters = 1,
+    Aggregation = 2
+}
+
+public enum ConditionValueSource : short
+{
+    Field = 1,
+    MainSourceField = 2
+}
 }

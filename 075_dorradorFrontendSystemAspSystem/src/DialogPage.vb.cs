@@ -9,7 +9,6 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 using wfAspControls = dorrador.FrontendSystem.AspControls;
-using wfAspMobileControls = dorrador.FrontendSystem.AspMobileControls;
 using wfAspTools = dorrador.FrontendSystem.AspTools;
 using wfSysData = dorrador.Sys.Data;
 using wfSysFile = dorrador.Sys.FileObjects;
@@ -226,7 +225,7 @@ public class DialogPage : System.Web.UI.Page
     {
 
         // A skip flag set by gLogDialogCallSkip disables logging for the rest of the session.
-        if (oClientInfo.oSessionCache.glGetValue("DialogPage","LogCall","Skip") != 0) return;
+        if (oClientInfo.oSessionCache.glGetValue("DialogPage","LogCall","Skip",0) != 0) return;
 
         int lOption;
 
@@ -236,7 +235,7 @@ public class DialogPage : System.Web.UI.Page
         int LogID;
 
         // The ID is taken before any early exit below, so every ID drawn here is inserted.
-        LogID = RecordID.glGetNextRecordID(oClientInfo, "tsLogDialogCalls", PublicEnums.wfEnumDataSources.wfDataSourceData);
+        LogID = RecordID.glGetNextRecordID(oClientInfo, "tsLogDialogCalls", wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
         // Keeps the last 255 characters, because the page name at the end is what the suffix
         // checks below need.
@@ -295,7 +294,7 @@ public class DialogPage : System.Web.UI.Page
         oParams.AddParam("AddParams", sAddParams);
 
         var sSQLString = "INSERT INTO tsLogDialogCalls(LogID,LogDate,DatabaseName,UserName,DialogURL,AddParams) VALUES(@LogID,@LogDate,@DatabaseName,@UserName,@DialogURL,@AddParams)";
-        DataMethods2.glDBExecutePQ(oClientInfo, sSQLString, oParams, PublicEnums.wfEnumDataSources.wfDataSourceData);
+        DataMethods2.glDBExecutePQ(oClientInfo, sSQLString, oParams, wfSysData.PublicEnums.wfEnumDataSources.wfDataSourceData);
     }
 
 
@@ -572,7 +571,8 @@ public class DialogPage : System.Web.UI.Page
                 return (wfAspControls.wfPageHeader)oCtl;
             }
 
-            if (oCtl.GetType().Equals(typeof(wfAspMobileControls.mfPageHeader)))
+            // Named, not typed: the mobile controls (001) build on this assembly.
+            if (oCtl.GetType().FullName == "dorrador.FrontendSystem.AspMobileControls.mfPageHeader")
             {
                 return (wfAspControls.wfPageHeader)oCtl;
             }

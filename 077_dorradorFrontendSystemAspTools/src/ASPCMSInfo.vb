@@ -35,11 +35,11 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
         End Property
     End Class
 
-    Public Class ASPCMSFunctions
+    Public Module ASPCMSFunctions
         ''' <summary>Link to a CMS site or site group, with the cache tokens of oInfo.</summary>
-        Public Shared Function gsActionCMS(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ByVal lGroupID As Integer, Optional ByVal bSSL As Boolean = False) As String
+        Public Function gsActionCMS(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ByVal lGroupID As Integer, Optional ByVal bSSL As Boolean = False) As String
             Return If(bSSL, oInfo.sWebPageRootSSL, oInfo.sWebPageRoot) & "/CMS/CMS.aspx?ClientID=" & oInfo.wfCacheClientID & "&SiteID=" & lSiteID & "&GroupID=" & lGroupID
         End Function
-    End Class
+    End Module
 
 End Namespace

@@ -663,7 +663,7 @@ Public Class ASPTextEdit
 		sScriptID = "'" & sID & "'"
 		Dim sPlaceHolderList As String = ""
 		Dim sDescList As String = ""
-		oRs = grsGetDBRecordset(oClientInfo, "PlaceholderDesc,PlaceholderName", "tsPlaceholdersSupport", "", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+		oRs = grsGetDBRecordset(oClientInfo, "PlaceholderDesc,PlaceholderName", "tsPlaceholdersSupport", "", "", "", wfEnumDataSources.wfDataSourceData)
 		Do While Not oRs.EOF
 			If sPlaceHolderList = "" Then
 				sPlaceHolderList = oRs.Item("PlaceholderDesc").sValue
@@ -717,7 +717,7 @@ Public Class ASPTextEdit
 		sScriptID = "'" & sID & "'"
 
 		If Not bOnlyForNewsletter Then
-			oRs = grsGetDBRecordset(oClientInfo, "PlaceholderDesc,PlaceholderType,PartnerID,ModuleID", "tsPlaceholders", "Displayed = -1", "", "PlaceholderDesc", PublicEnums.wfEnumDataSources.wfDataSourceData)
+			oRs = grsGetDBRecordset(oClientInfo, "PlaceholderDesc,PlaceholderType,PartnerID,ModuleID", "tsPlaceholders", "Displayed = -1", "", "PlaceholderDesc", wfEnumDataSources.wfDataSourceData)
 
 			sCBOValue = ""
 
@@ -744,7 +744,7 @@ Public Class ASPTextEdit
 				oRs.MoveNext()
 			Loop
 		ElseIf bOnlyForNewsletter Then
-			oRs = grsGetDBRecordset(oClientInfo, "PlaceholderDesc,PlaceholderType,PartnerID,ModuleID", "tsPlaceholders", "Newsletter = -1", "", "PlaceholderDesc", PublicEnums.wfEnumDataSources.wfDataSourceData)
+			oRs = grsGetDBRecordset(oClientInfo, "PlaceholderDesc,PlaceholderType,PartnerID,ModuleID", "tsPlaceholders", "Newsletter = -1", "", "PlaceholderDesc", wfEnumDataSources.wfDataSourceData)
 
 			sCBOValue = ""
 
@@ -791,7 +791,7 @@ Public Class ASPTextEdit
 				moTemplateXML.load(sFileName)
 			Else
 				moTemplateXML = New XmlDocument
-				msTemplateXML = gsGetDBValue(oClientinfo, "TemplateXML", "tsTextEditorTemplates", "TemplateName=" & gsStr2Sql(msTemplateName), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+				msTemplateXML = gsGetDBValue(oClientinfo, "TemplateXML", "tsTextEditorTemplates", "TemplateName=" & gsStr2Sql(msTemplateName), "", wfEnumDataSources.wfDataSourceData)
 
 				If Left(msTemplateXML, 1) = "<" Then
 					If Not moTemplateXML.loadXML(msTemplateXML) Then

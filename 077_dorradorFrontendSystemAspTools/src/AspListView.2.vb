@@ -364,7 +364,7 @@ Partial Public Class AspListView
 
 			msID = sID
             moClientInfo = oClientInfo
-			lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeStandard)
+			lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeBrowser)
 			lHeaderLineHeight = 19
 			sGuid = System.Guid.NewGuid.ToString()
 

@@ -70,7 +70,7 @@ Partial Public Class AspListView
             End If
             '' Für jede Spalte
             For lCol = 0 To moCols.lCount - 1
-                oCell = oCols.Item(glGetCol(lCol))
+                oCell = oCols(glGetCol(lCol))
 
                 '' Bei Print NoPrint - Spalten nicht drucken
                 If bPrintMode And oCell.bNoPrint Then
@@ -231,7 +231,7 @@ Partial Public Class AspListView
                         ' A lookup that throws counts the same as no filter, so an unfiltered
                         ' column never stops the header.
                         Try
-                            oFilter = oFilters.Item(oCell.sID)
+                            oFilter = oFilters(oCell.sID)
                         Catch
                         End Try
                         If oFilter Is Nothing Then

@@ -807,7 +807,7 @@ Partial Public Class AspListView
 
                     'No Context Field, but only context menu
                     If moCols(iCol).bNoNull Then
-                      If moCols(iCol).lDataType = wfEnumDataTypes.wfNumber Then
+                      If moCols(iCol).lDataType = wfEnumDataTypes.wfDataTypeNumber Then
                         If glCInt(oRow.sValue(iCol)) = 0 Then
                           p_sValue = "&nbsp;"
                         End If

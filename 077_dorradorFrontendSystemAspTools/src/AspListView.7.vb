@@ -650,58 +650,58 @@ Public Class AspListViewCol
         bNoPrint = True
         Select Case lType
             ' sSettingText and sToolTip are given untranslated.
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonDelete
+            Case wfEnumAspListViewButtonTypes.wfButtonDelete
                 sSettingText = "Löschen"
                 sButtonImage = "x"
                 sToolTip = "Löschen"
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonDetails
+            Case wfEnumAspListViewButtonTypes.wfButtonDetails
                 sSettingText = "Details"
                 sButtonImage = "..."
                 sToolTip = "Details"
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonAppointment
+            Case wfEnumAspListViewButtonTypes.wfButtonAppointment
                 sSettingText = "Termin"
                 sButtonImage = "image_AppointmentNew.gif"
                 sToolTip = "Termin"
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonMail
+            Case wfEnumAspListViewButtonTypes.wfButtonEMail
                 sSettingText = "E-Mail"
                 sButtonImage = "image_MailNew.gif"
                 sToolTip = "E-Mail"
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonSalesContact
+            Case wfEnumAspListViewButtonTypes.wfButtonSalesContact
                 sSettingText = "Kontakt"
                 sButtonImage = "image_SalesContactNew.gif"
                 sToolTip = "Kontakt"
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonTask
+            Case wfEnumAspListViewButtonTypes.wfButtonTask
                 sSettingText = "Aufgabe"
                 sButtonImage = "image_TaskNew.gif"
                 sToolTip = "Aufgabe"
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonClip
+            Case wfEnumAspListViewButtonTypes.wfButtonClipboard
                 sSettingText = "Zwischenablage"
                 sButtonImage = "image_Clipboard.gif"
                 sToolTip = "Zwischenablage"
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonSearch
+            Case wfEnumAspListViewButtonTypes.wfButtonSearch
                 sSettingText = "Suche"
                 sButtonImage = "image_Search.gif"
                 sToolTip = "Suche"
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonNew
+            Case wfEnumAspListViewButtonTypes.wfButtonNew
                 sSettingText = "Neu"
                 sButtonImage = "image_New.gif"
                 sToolTip = "Neu"
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonInfo
+            Case wfEnumAspListViewButtonTypes.wfButtonInfo
                 sSettingText = "Info"
                 sButtonImage = "image_Info.gif"
                 sToolTip = "Info"
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonChoose
+            Case wfEnumAspListViewButtonTypes.wfButtonChoose
                 sSettingText = "Auswahl"
                 sButtonImage = "image_Choose.gif"
                 sToolTip = "Auswahl"
             ' This button type only gets an image, with no setting text or tooltip.
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonChoose500
+            Case wfEnumAspListViewButtonTypes.wfButtonChoose500
                 sButtonImage = "!"
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonUp
+            Case wfEnumAspListViewButtonTypes.wfButtonUp
                 sSettingText = "Nach oben"
                 sButtonImage = "image_arrow_up.gif"
                 sToolTip = "Nach oben"
-            Case wfEnumAspListViewButtonTypes.wfListViewButtonDown
+            Case wfEnumAspListViewButtonTypes.wfButtonDown
                 sSettingText = "Nach unten"
                 sButtonImage = "image_arrow_down.gif"
                 sToolTip = "Nach unten"

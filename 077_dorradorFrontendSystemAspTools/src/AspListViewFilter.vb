@@ -146,7 +146,7 @@ Public Class AspListViewFilter
                 Else
                     sVal = sVal & " = $1"
                 End If
-            Case wfEnumCompareTypes.wfCompareTypeGreaterOrEqual
+            Case wfEnumCompareTypes.wfCompareTypeGreateEq
                 If oCol.bMemoText Then
                     sVal = " CONVERT(nvarchar(max)," & sVal & ")"
                 End If
@@ -161,12 +161,12 @@ Public Class AspListViewFilter
                     sVal = " CONVERT(nvarchar(max)," & sVal & ")"
                 End If
                 sVal = sVal & " < $1"
-            Case wfEnumCompareTypes.wfCompareTypeLessOrEqual
+            Case wfEnumCompareTypes.wfCompareTypeLessEq
                 If oCol.bMemoText Then
                     sVal = " CONVERT(nvarchar(max)," & sVal & ")"
                 End If
                 sVal = sVal & " <= $1"
-            Case wfEnumCompareTypes.wfCompareTypeUnequal
+            Case wfEnumCompareTypes.wfCompareTypeNotEqual
                 If oCol.bMemoText Then
                     sVal = " CONVERT(nvarchar(max)," & sVal & ")"
                 End If
@@ -191,7 +191,7 @@ Public Class AspListViewFilter
                 If oCol.lDataType <> wfEnumDataTypes.wfTypeString Then
                     Return ""
                 End If
-            Case wfEnumCompareTypes.wfCompareTypeFromTill
+            Case wfEnumCompareTypes.wfCompareTypeBetween
                 ' The value is split at spaces into from and till. "10 20" gives 10 and 20,
                 ' and a single value "10" is used for both bounds.
                 asVal = dorrador.Sys.Tools.StringFunctions.Split(sCmpVal, " ")
@@ -249,7 +249,7 @@ Public Class AspListViewFilter
         ' Otherwise it is first looked up through gsGetEntityDesc on the column's filter
         ' entity, with 1 for the code type and 2 for any other type, and the result is always
         ' formatted as a string.
-        If lType = wfEnumFilterFieldTypes.wfFltFldTypeValue Then
+        If lType = wfEnumFilterFieldSelectTypes.wfEnumFilterFieldSelectTypeDirect Then
             Select Case oCol.lDataType
                 Case wfEnumDataTypes.wfTypeDate
                     sVal = StringFunctions.Replace(sVal, "$1", gsDate2Sql(sCmpVal), True)
@@ -263,7 +263,7 @@ Public Class AspListViewFilter
                     sVal = StringFunctions.Replace(sVal, "$1", gsDateTime2Sql(sCmpVal), True)
             End Select
         Else
-            If lType = wfEnumFilterFieldTypes.wfFltFldTypeCode Then
+            If lType = wfEnumFilterFieldSelectTypes.wfEnumFilterFieldSelectTypeEntityNumber Then
                 sCmpVal = dorrador.Sys.Main.Entities.gsGetEntityDesc(moListView.moClientInfo, sEntity, sCmpVal, 1)
             Else
                 sCmpVal = dorrador.Sys.Main.Entities.gsGetEntityDesc(moListView.moClientInfo, sEntity, sCmpVal, 2)
@@ -291,7 +291,7 @@ Public Class AspListViewFilter
         For i = 0 To BasicFunctions.UBound(asVal)
             sSingleValue = asVal(i)
 
-            If lType = wfEnumFilterFieldTypes.wfFltFldTypeValue Then
+            If lType = wfEnumFilterFieldSelectTypes.wfEnumFilterFieldSelectTypeDirect Then
                 Select Case oCol.lDataType
                     Case wfEnumDataTypes.wfTypeDate
                         sSingleValue = gsDate2Sql(sSingleValue)
@@ -305,7 +305,7 @@ Public Class AspListViewFilter
                         sSingleValue = gsDateTime2Sql(sSingleValue)
                 End Select
             Else
-                If lType = wfEnumFilterFieldTypes.wfFltFldTypeCode Then
+                If lType = wfEnumFilterFieldSelectTypes.wfEnumFilterFieldSelectTypeEntityNumber Then
                     sSingleValue = dorrador.Sys.Main.Entities.gsGetEntityDesc(moListView.moClientInfo, sEntity, sSingleValue, 1)
                 Else
                     sSingleValue = dorrador.Sys.Main.Entities.gsGetEntityDesc(moListView.moClientInfo, sEntity, sSingleValue, 2)

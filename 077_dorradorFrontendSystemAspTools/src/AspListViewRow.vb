@@ -107,7 +107,7 @@ Public Class AspListViewRow
                     Else
                         sValue = CStr(Value)
                     End If
-                Case wfEnumDataTypes.wfTypeCurrency
+                Case wfEnumDataTypes.wfDataTypeNumber
                     If gcCCur(Value) = 0 And moListView.oCols(lCol).bNoNull Then
                         sValue = ""
                     Else
@@ -160,7 +160,7 @@ Public Class AspListViewRow
                         End If
                     End If
 
-                Case wfEnumDataTypes.wfTypeTime
+                Case wfEnumDataTypes.wfDataTypeTime
                     If gbTime(Value) Then
                         sFormat = Me.sFormat(lCol)
                         If sFormat = "" Then sFormat = moListView.oCols(lCol).sFormat

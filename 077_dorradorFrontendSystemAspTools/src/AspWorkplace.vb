@@ -590,7 +590,7 @@ Public Class AspWorkplace
 
                     ' The new layout points to this copy of the designer section; the group's
                     ' list layout and its DesignerID are only read.
-                    lOriginalNewSiteID = gnCopySection(oClientInfo, rsInfo.Item("DesignerID").sValue, gsTranslate(oClientInfo, sPageDesc) & ":" & oClientInfo.oClientProperties.sCurrentUser)
+                    lOriginalNewSiteID = BusinessTasks.PrintServices.Section.glCopySection(oClientInfo, rsInfo.Item("DesignerID").lValue, gsTranslate(oClientInfo, sPageDesc) & ":" & oClientInfo.oClientProperties.sCurrentUser)
 
                     ' Record IDs come from glGetNextRecordID and are written explicitly in the
                     ' insert.
@@ -718,7 +718,7 @@ Public Class AspWorkplace
             rsInfo = grsGetDBRecordset(oClientInfo, "SiteTypeID, LayoutID,DesignerID", "tdCMSSiteGroups inner join tdcmsLayouts on tdCMSSiteGroups.ListLayoutID = tdcmsLayouts.LayoutID", _
                 "SiteGroupID = " & lCMSGroupID, "", "", wfEnumDataSources.wfDataSourceData)
 
-            lOriginalNewSiteID = gnCopySection(oClientInfo, rsInfo.Item("DesignerID").sValue, gsTranslate(oClientInfo, sPageDesc) & ":" & oClientInfo.oClientProperties.sCurrentUser)
+            lOriginalNewSiteID = BusinessTasks.PrintServices.Section.glCopySection(oClientInfo, rsInfo.Item("DesignerID").lValue, gsTranslate(oClientInfo, sPageDesc) & ":" & oClientInfo.oClientProperties.sCurrentUser)
 
             lCMSLayoutID = glGetNextRecordID(oClientInfo, "tdCMSLayouts")
             sSQL = "INSERT INTO tdCMSLayouts(LayoutID,LayoutDesc,SiteTypeID,DesignerID) VALUES($1$,$2$,$3$,$4$)"

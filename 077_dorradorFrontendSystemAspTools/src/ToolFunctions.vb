@@ -198,14 +198,14 @@ Public Class ToolFunctions
             sColName = "(CASE " & sColName1 & " WHEN -1 THEN 'x' ELSE '' END)" & " AS " & sColName2
          End If
 
-         oCol = oListView.oCols.oAddCol(sColName1, rs.Item("AttributeDesc").sValue, "120", DataTypeFunctions.wfEnumDataTypes.wfUndefined, wfEnumAligns.wfAlignLeft, True, True)
+         oCol = oListView.oCols.oAddCol(sColName1, rs.Item("AttributeDesc").sValue, "120", DataTypeFunctions.wfEnumDataTypes.wfDataTypeString, wfEnumAligns.wfAlignLeft, True, True)
          oCol.bOptional = True
          oCol.sSettingText = "Kennzeichen " & oCol.sText
          Select Case lType
             Case 1
                oCol.lDataType = DataTypeFunctions.wfEnumDataTypes.wfText
             Case 2
-               oCol.lDataType = DataTypeFunctions.wfEnumDataTypes.wfLongText
+               oCol.lDataType = DataTypeFunctions.wfEnumDataTypes.wfDataTypeString
             Case 3
                oCol.lDataType = DataTypeFunctions.wfEnumDataTypes.wfInteger
             Case 4

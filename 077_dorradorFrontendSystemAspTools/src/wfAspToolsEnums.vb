@@ -16,6 +16,7 @@ Public Enum wfEnumAspListViewButtonTypes
    wfButtonEntity = 12
    wfButtonUp = 13
    wfButtonDown = 14
+   wfButtonChoose500 = 15
 
 End Enum
 
@@ -36,6 +37,15 @@ Public Enum wfEnumAspListViewColTypes
    wfColTypeEntityInput = 8
    wfColTypePassword = 9
    wfColTypeInputNumber = 10
+   wfColTypeContextMenu = 11
+   wfColTypeEntityCombo = 12
+   wfColTypeHtmlEmpty = 13
+   wfColTypeProgress = 14
+   wfColTypeRating = 15
+   wfColTypeFileLink = 16
+   wfColTypeUnknown = 17
+   wfColTypeCombo = wfColTypeListCombo
+   wfColTypeHtml = wfColTypeEditHTML
 End Enum
 
 #End Region

@@ -21,13 +21,13 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
                 {
                     // The stored description is overwritten with the resolved entity description,
                     // so the sort further down orders by what the user actually sees.
-                    oRs.Fields["PermissionDesc"].Value = dorraDor.FrontendSystem.Permission.DataPermissions.gsGetEntityDesc(oClientInfo, oRs.Fields["PermissionName"].sValue);
+                    oRs.get_Fields("PermissionDesc").Value = dorraDor.FrontendSystem.Permission.DataPermissions.gsGetEntityDesc(oClientInfo, oRs.get_Fields("PermissionName").sValue);
                     oRs.MoveNext();
                 }
 
                 // The recordset is re-sorted after the rewrite because the query's own ordering
                 // used the old descriptions.
-                DataTools.gbReOrderRs(ref  oRs, "PermissionDesc");
+                DataTools.gbReOrderRs(ref  oRs, "PermissionDesc", false);
 
                 // The first loop leaves the cursor at EOF, so it has to be rewound before the
                 // lists are built.
@@ -36,8 +36,8 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
                 {
                     // Every entry is prefixed with ";", so both lists start with an empty first
                     // entry. Values and descriptions stay aligned by position.
-                    sValues = sValues + ";" + oRs.Fields["PermissionName"].sValue;
-                    sDescriptions = sDescriptions + ";" + oRs.Fields["PermissionDesc"].sValue;
+                    sValues = sValues + ";" + oRs.get_Fields("PermissionName").sValue;
+                    sDescriptions = sDescriptions + ";" + oRs.get_Fields("PermissionDesc").sValue;
                     oRs.MoveNext();
                 }
 

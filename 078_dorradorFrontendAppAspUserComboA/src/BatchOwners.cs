@@ -23,10 +23,10 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
             // entry. For example, owners AB and CD give "AB;CD".
             if (!oRs.EOF)
             {
-                sValues = oRs.Fields["UserInitials"].sValue;
+                sValues = oRs.get_Fields("UserInitials").sValue;
                 // There is one lookup per owner. An owner with no tsUsers row gets an empty
                 // description, but the slot is kept so both lists stay aligned.
-                sDescriptions = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials=" + oRs.Fields["UserInitials"].sValue.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                sDescriptions = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials=" + oRs.get_Fields("UserInitials").sValue.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 oRs.MoveNext();
             }
             
@@ -34,8 +34,8 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
             
             while (!oRs.EOF)
             {
-                sValues = sValues + ";" + oRs.Fields["UserInitials"].sValue;
-                sDescriptions = sDescriptions + ";" + DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials=" + oRs.Fields["UserInitials"].sValue.gs2Sql(),"", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                sValues = sValues + ";" + oRs.get_Fields("UserInitials").sValue;
+                sDescriptions = sDescriptions + ";" + DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", "UserInitials=" + oRs.get_Fields("UserInitials").sValue.gs2Sql(),"", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 oRs.MoveNext();
             }

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using dorrador.Sys;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 using dorrador.FrontendSystem.AspTools;

@@ -23,15 +23,15 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
 
                 while (!oRs.EOF)
                 {
-                    if (oRs.Fields["Table_Name"].sValue.UCase().Left(3) != "SYS"
-                        && oRs.Fields["TABLE_TYPE"].sValue.UCase() != "VIEW"
+                    if (oRs.get_Fields("Table_Name").sValue.UCase().Left(3) != "SYS"
+                        && oRs.get_Fields("TABLE_TYPE").sValue.UCase() != "VIEW"
                         )
                     {
                         // Each entry is prefixed with ";", so the list begins with a blank choice.
                         sDescriptions += ";";
                         sValues += ";";
-                        sDescriptions += oRs.Fields["Table_Name"].sValue;
-                        sValues += oRs.Fields["Table_Name"].sValue;
+                        sDescriptions += oRs.get_Fields("Table_Name").sValue;
+                        sValues += oRs.get_Fields("Table_Name").sValue;
                     }
                     
                     oRs.MoveNext();

@@ -5,24 +5,22 @@ using System.Collections.Generic;
 
 
 
-using dorrador.FrontendSystem.PopUpWindows;
 
 using dorrador.Sys.Tools;
 
 using dorrador.Sys.Data;
+using Extensions = dorrador.Sys.Data.Extensions;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 using dorrador.Sys.Main;
 
-using dorrador.Sys.UI.Win;
 
-using dorrador.Sys.UI.Win.Controls;
 
 using dorrador.FrontendSystem.AspTools;
 
 using System.Windows.Forms;
 
 
-using dorrador.BusinessTasks.System.Statistic;
 
 
 

@@ -1,24 +1,19 @@
 using System;
 
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 using dorrador.Sys.Tools;
 
-using dorrador.Sys.UI.Win;
 
 
-using dorrador.Sys.UI.Win.Controls;
 
 using dorrador.Sys.Main;
 
 
-using dorrador.FrontendSystem.xfrmRecordEditor;
 
-using dorrador.Sys.Tools.Shell;
 
-using dorrador.BusinessTasks.Sales;
 
-using dorrador.FrontendSystem.PopUpWindows;
 
 using dorrador.FrontendSystem.AspTools;
 

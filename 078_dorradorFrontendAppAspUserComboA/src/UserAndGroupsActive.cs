@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using dorrador.Sys;
 using dorrador.FrontendSystem.AspTools;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 

@@ -2,10 +2,7 @@ using System;
 using System.ServiceModel;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
-using dorrador.WFBase.WFInterface;
-using dorrador.BasisData;
 using dorrador.Sys.Main;
-using dorrador.WFBase.Functions;
 using System.Data.SqlClient;
 
 namespace dorrador.BusinessTasks.Accounting.Balance
@@ -33,7 +30,7 @@ namespace dorrador.BusinessTasks.Accounting.Balance
 
       // Any other ShowDetailValues value leaves dtStart and dtEnd as passed in, yet the method
       // still returns true.
-      switch (oParameter.lProp("ShowDetailValues", 0))
+      switch (oParameter.get_lProp("ShowDetailValues", 0))
       {
         case 1:  // nach Monaten
           // In month mode sDetailPeriod is itself a period number, so start and end are the first
@@ -45,7 +42,7 @@ namespace dorrador.BusinessTasks.Accounting.Balance
         case 2: // nach Quartalen
           // The year is the first four characters of the From period, e.g. From 2023004 gives year
           // 2023 and period 2023001 as the year start.
-          lYear = DataTypeFunctions.glCInt(StringFunctions.Left(oParameter.sProp(sValueName + "From", ""), 4));
+          lYear = DataTypeFunctions.glCInt(StringFunctions.Left(oParameter.get_sProp(sValueName + "From", ""), 4));
           dtDate = Period.gdtPeriod2Date(oClientinfo, DataTypeFunctions.glCInt(Convert.ToString(lYear) + "001"), true);
           // An sDetailPeriod other than "1" to "4" leaves dtStart unchanged, and dtEnd is then
           // derived from that value.
@@ -71,15 +68,15 @@ namespace dorrador.BusinessTasks.Accounting.Balance
 
           // Clip the quarter to the requested range, so a From of period 2023005 moves a
           // second-quarter start from the 2023004 date to the 2023005 date.
-          if (dtStart < Period.gdtPeriod2Date(oClientinfo, oParameter.lProp(sValueName + "From", 0), true))
-            dtStart = Period.gdtPeriod2Date(oClientinfo, oParameter.lProp(sValueName + "From", 0), true);
-          if (dtEnd > Period.gdtPeriod2Date(oClientinfo, oParameter.lProp(sValueName + "To", 0), false))
-            dtEnd = Period.gdtPeriod2Date(oClientinfo, oParameter.lProp(sValueName + "To", 0), false);
+          if (dtStart < Period.gdtPeriod2Date(oClientinfo, oParameter.get_lProp(sValueName + "From", 0), true))
+            dtStart = Period.gdtPeriod2Date(oClientinfo, oParameter.get_lProp(sValueName + "From", 0), true);
+          if (dtEnd > Period.gdtPeriod2Date(oClientinfo, oParameter.get_lProp(sValueName + "To", 0), false))
+            dtEnd = Period.gdtPeriod2Date(oClientinfo, oParameter.get_lProp(sValueName + "To", 0), false);
 
           break;
 
         case 3: // nach Halbjahren
-          lYear = DataTypeFunctions.glCInt(StringFunctions.Left(oParameter.sProp(sValueName + "From", ""), 4));
+          lYear = DataTypeFunctions.glCInt(StringFunctions.Left(oParameter.get_sProp(sValueName + "From", ""), 4));
           dtDate = Period.gdtPeriod2Date(oClientinfo, DataTypeFunctions.glCInt(Convert.ToString(lYear) + "001"), true);
           switch (sDetailPeriod)
           {
@@ -96,10 +93,10 @@ namespace dorrador.BusinessTasks.Accounting.Balance
           dtEnd = dtEnd.AddDays(-1);
 
           // Same clipping to the From/To range as for quarters.
-          if (dtStart < Period.gdtPeriod2Date(oClientinfo, oParameter.lProp(sValueName + "From", 0), true))
-            dtStart = Period.gdtPeriod2Date(oClientinfo, oParameter.lProp(sValueName + "From", 0), true);
-          if (dtEnd > Period.gdtPeriod2Date(oClientinfo, oParameter.lProp(sValueName + "To", 0), false))
-            dtEnd = Period.gdtPeriod2Date(oClientinfo, oParameter.lProp(sValueName + "To", 0), false);
+          if (dtStart < Period.gdtPeriod2Date(oClientinfo, oParameter.get_lProp(sValueName + "From", 0), true))
+            dtStart = Period.gdtPeriod2Date(oClientinfo, oParameter.get_lProp(sValueName + "From", 0), true);
+          if (dtEnd > Period.gdtPeriod2Date(oClientinfo, oParameter.get_lProp(sValueName + "To", 0), false))
+            dtEnd = Period.gdtPeriod2Date(oClientinfo, oParameter.get_lProp(sValueName + "To", 0), false);
           break;
       }
 
@@ -119,7 +116,7 @@ namespace dorrador.BusinessTasks.Accounting.Balance
     {
       int lYear;
 
-      switch (oParameter.lProp("ShowDetailValues", 0))
+      switch (oParameter.get_lProp("ShowDetailValues", 0))
       {
         case 1:  // nach Monaten
           // In month mode start and end period are the same single period.
@@ -128,7 +125,7 @@ namespace dorrador.BusinessTasks.Accounting.Balance
           break;
 
         case 2: // nach Quartalen
-          lYear = DataTypeFunctions.glCInt(StringFunctions.Left(oParameter.sProp(sValueName + "From", ""), 4));
+          lYear = DataTypeFunctions.glCInt(StringFunctions.Left(oParameter.get_sProp(sValueName + "From", ""), 4));
 
           // Periods are built as year plus a three-digit month, e.g. year 2023 and quarter "3"
           // give 2023007.
@@ -152,14 +149,14 @@ namespace dorrador.BusinessTasks.Accounting.Balance
           lEndPeriod = lStartPeriod + 2;
           // Clip to the From/To periods, e.g. From 2023005 turns a second quarter of
           // 2023004..2023006 into 2023005..2023006.
-          if (lStartPeriod < oParameter.lProp(sValueName + "From", 0))
-            lStartPeriod = oParameter.lProp(sValueName + "From", 0);
-          if (lEndPeriod > oParameter.lProp(sValueName + "To", 0))
-            lEndPeriod = oParameter.lProp(sValueName + "To", 0);
+          if (lStartPeriod < oParameter.get_lProp(sValueName + "From", 0))
+            lStartPeriod = oParameter.get_lProp(sValueName + "From", 0);
+          if (lEndPeriod > oParameter.get_lProp(sValueName + "To", 0))
+            lEndPeriod = oParameter.get_lProp(sValueName + "To", 0);
           break;
 
         case 3: // nach Halbjahren
-          lYear = DataTypeFunctions.glCInt(StringFunctions.Left(oParameter.sProp(sValueName + "From", ""), 4));
+          lYear = DataTypeFunctions.glCInt(StringFunctions.Left(oParameter.get_sProp(sValueName + "From", ""), 4));
 
           switch (sDetailPeriod)
           {
@@ -172,10 +169,10 @@ namespace dorrador.BusinessTasks.Accounting.Balance
           }
           // Half-years span six periods: 2023001..2023006 or 2023007..2023012.
           lEndPeriod = lStartPeriod + 5;
-          if (lStartPeriod < oParameter.lProp(sValueName + "From", 0))
-            lStartPeriod = oParameter.lProp(sValueName + "From", 0);
-          if (lEndPeriod > oParameter.lProp(sValueName + "To", 0))
-            lEndPeriod = oParameter.lProp(sValueName + "To", 0);
+          if (lStartPeriod < oParameter.get_lProp(sValueName + "From", 0))
+            lStartPeriod = oParameter.get_lProp(sValueName + "From", 0);
+          if (lEndPeriod > oParameter.get_lProp(sValueName + "To", 0))
+            lEndPeriod = oParameter.get_lProp(sValueName + "To", 0);
           break;
       }
 

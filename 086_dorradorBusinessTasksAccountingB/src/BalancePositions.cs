@@ -5,11 +5,6 @@ using System.ServiceModel;
 using System.Collections;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
-using dorrador.WFBase.WFInterface;
-using dorrador.BasisData;
-using dorrador.BasisData.VGrp;
-using dorrador.BasisData.AnwGrp;
-using dorrador.WFBase.Functions;
 
 
 namespace dorrador.BusinessTasks.Accounting.Balance

@@ -1,9 +1,6 @@
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
-using dorrador.WFBase.WFInterface;
-using dorrador.BasisData;
 using dorrador.Sys.Main;
-using dorrador.WFBase.Functions;
 
 namespace dorrador.BusinessTasks.Accounting.Balance
 {

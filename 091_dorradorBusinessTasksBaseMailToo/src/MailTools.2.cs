@@ -190,7 +190,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
                 return false;
             }
 
-            oSaveParams.sContent = gsChangeSignaturPlaceholder(oClientInfo, oSender, oSaveParams.sContent);
+            oSaveParams.sContent = gsChangeSignaturPlaceholder(oClientInfo, oSender, oSaveParams.sContent, false);
 
             EMailContent oContentEntry = new EMailContent();
             oContentEntry.sContentBody = oSaveParams.sContent;
@@ -280,7 +280,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
             {
                 if (oSaveParams.bSend)
                 {
-                    oSaveParams.sContent = DocDocumentsT.gsFillDocuments(oClientInfo, oSaveParams.sContent, false, true);
+                    oSaveParams.sContent = DocDocumentsT.gsFillDocuments(oClientInfo, oSaveParams.sContent, false, true, "$Doc");
                     DynamicObject oParams = new DynamicObject();
                     string sErr = "";
 

@@ -7,6 +7,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Email;
 using dorrador.BusinessTasks.Base.General;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.MailTools
 {
@@ -162,22 +163,22 @@ namespace dorrador.BusinessTasks.Base.MailTools
             int lRetVal;
             string sMessage = "";
             DynamicObject oParams = new DynamicObject();
-            oParams["AddressID"] = lAddressID;
-            oParams["ContactType"] = lContactType;
-            oParams["ContactTopic"] = lContactTopic;
-            oParams["ContactDesc"] = sContactDesc;
-            oParams["ContactResult"] = lContactResult;
-            oParams["ContactOpportunityID"] = oDynParams.get_lProp("ContactOpportunityID", 0);
-            oParams["MailID"] = lMailID;
-            oParams["ReferenceType"] = "EMail";
-            oParams["ContactPartnerID"] = lContactPartnerID;
-            oParams["CRMEventID"] = lEventID;
-            oParams["ProjectID"] = lProjectID;
-            oParams["ContactDescText"] = sContactDescText;
-            oParams["SalesProject"] = lSalesProject;
-            oParams["DocIDs"] = sDocIDs;
-            oParams["UserName"] = sUserName;
-            oParams["AdditionalParams"] = oDynParams;
+            oParams.set_Prop("AddressID", lAddressID);
+            oParams.set_Prop("ContactType", lContactType);
+            oParams.set_Prop("ContactTopic", lContactTopic);
+            oParams.set_Prop("ContactDesc", sContactDesc);
+            oParams.set_Prop("ContactResult", lContactResult);
+            oParams.set_Prop("ContactOpportunityID", oDynParams.get_lProp("ContactOpportunityID", 0));
+            oParams.set_Prop("MailID", lMailID);
+            oParams.set_Prop("ReferenceType", "EMail");
+            oParams.set_Prop("ContactPartnerID", lContactPartnerID);
+            oParams.set_Prop("CRMEventID", lEventID);
+            oParams.set_Prop("ProjectID", lProjectID);
+            oParams.set_Prop("ContactDescText", sContactDescText);
+            oParams.set_Prop("SalesProject", lSalesProject);
+            oParams.set_Prop("DocIDs", sDocIDs);
+            oParams.set_Prop("UserName", sUserName);
+            oParams.set_Prop("AdditionalParams", oDynParams);
             // The contact itself is created by the AddContact after-event handler, which must
             // write the new ContactID back into oParams; a failing handler returns 0 and queues
             // its message.
@@ -241,11 +242,11 @@ namespace dorrador.BusinessTasks.Base.MailTools
                     }
                     Appointment oTask = new Appointment();
                     oTask.gbNew(oClientInfo);
-                    oTask.oMember["AddressID"] = oMail.oFrom.lAddressID;
-                    oTask.oMember["ContactID"] = oMail.oFrom.lContactID;
+                    oTask.oMember.set_Prop("AddressID", oMail.oFrom.lAddressID);
+                    oTask.oMember.set_Prop("ContactID", oMail.oFrom.lContactID);
                     // The description is cut to 200 characters including the "E-Mail: " prefix.
-                    oTask.oMember["TaskDesc"] = StringFunctions.Left(("E-Mail: " + oMail.sSubject), 200);
-                    oTask.oMember["TaskText"] = sbMail.ToString();
+                    oTask.oMember.set_Prop("TaskDesc", StringFunctions.Left(("E-Mail: " + oMail.sSubject), 200));
+                    oTask.oMember.set_Prop("TaskText", sbMail.ToString());
                     lTaskID = oTask.glSave(oClientInfo, false, false);
                 }
                 else
@@ -336,19 +337,19 @@ namespace dorrador.BusinessTasks.Base.MailTools
                     if (oRS["CreateTask"].lValue == -1)
                     {
                         oTask.gbNew(oClientInfo);
-                        oTask.oMember["TaskDesc"] = oMail.sSubject;
-                        oTask.oMember["UserName"] = sUser;
-                        oTask.oMember["CreatorName"] = sUser;
-                        oTask.oMember["TaskDate"] = DateTime.Today;
-                        oTask.oMember["TaskDueDate"] = DateTime.Today.AddDays(oRS["TaskAddDueDays"].lValue);
-                        oTask.oMember["TaskType"] = 2;
-                        oTask.oMember["PercentComplete"] = 0;
-                        oTask.oMember["TaskState"] = (int) wfEnumTaskStates.NotStarted;
-                        oTask.oMember["CreationDate"] = DateTime.Now;
+                        oTask.oMember.set_Prop("TaskDesc", oMail.sSubject);
+                        oTask.oMember.set_Prop("UserName", sUser);
+                        oTask.oMember.set_Prop("CreatorName", sUser);
+                        oTask.oMember.set_Prop("TaskDate", DateTime.Today);
+                        oTask.oMember.set_Prop("TaskDueDate", DateTime.Today.AddDays(oRS["TaskAddDueDays"].lValue));
+                        oTask.oMember.set_Prop("TaskType", 2);
+                        oTask.oMember.set_Prop("PercentComplete", 0);
+                        oTask.oMember.set_Prop("TaskState", (int) wfEnumTaskStates.NotStarted);
+                        oTask.oMember.set_Prop("CreationDate", DateTime.Now);
                         // TaskCommand "EMail;<MailID>" links the task back to its mail, for
                         // example "EMail;4711".
-                        oTask.oMember["TaskCommand"] = "EMail;" + lMailID.ToString();
-                        oTask.oMember["TaskText"] = oMail.sContentBody("text/plain");
+                        oTask.oMember.set_Prop("TaskCommand", "EMail;" + lMailID.ToString());
+                        oTask.oMember.set_Prop("TaskText", oMail.sContentBody("text/plain"));
                         int lRetVal = oTask.glSave(oClientInfo, false, false);
                     }
                 }

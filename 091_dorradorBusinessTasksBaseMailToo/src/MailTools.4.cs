@@ -3,12 +3,12 @@ using System.Web;
 using dorrador.Sys.Main;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
-using dorrador.Sys.File;
 using dorrador.Sys.Document;
 using dorrador.Sys.Email;
 using dorrador.Sys.Zip;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Permissions;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.MailTools 
 {
@@ -58,7 +58,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			// checked for the current user.
 			if (oMail.lFolderID != -1 && oMail.lFolderID != 0)
 			{
-				if (!ItemApprovals.gbCheckItemPermission(oclientinfo, 9800, oMail.lFolderID, dorrador.Sys.Permissions.Permissions.wfEnumPermissions.Change, oclientinfo.oClientProperties.sCurrentUser, 0, true, false)) return false;
+				if (!ItemApprovals.gbCheckItemPermission(oclientinfo, 9800, oMail.lFolderID, dorrador.Sys.Permissions.Permissions.wfEnumPermissions.wfPermissionAllowed, oclientinfo.oClientProperties.sCurrentUser, 0, true, false)) return false;
 			}
 			else return false;
 
@@ -434,9 +434,9 @@ namespace dorrador.BusinessTasks.Base.MailTools
 					MailTools.gbGetTemplateAdresses(oClientInfo, lTemplateID, ref colAddressTo, ref colAddressCC, ref colAddressBCC);
 
 					if (colAddressTo.Count() > 0)
-						oAddressTo = (dorrador.Sys.Email.EMailAddress)colAddressTo.get_Item(0);
+						oAddressTo = (dorrador.Sys.Email.EMailAddress)colAddressTo[0];
 					else if (colAddressCC.Count() > 0)
-						oAddressTo = (dorrador.Sys.Email.EMailAddress)colAddressCC.get_Item(0);
+						oAddressTo = (dorrador.Sys.Email.EMailAddress)colAddressCC[0];
 					else if (colAddressBCC.Count() > 0)
 						oAddressTo = (dorrador.Sys.Email.EMailAddress)colAddressBCC.get_Item(0);
 				}
@@ -516,10 +516,11 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			if (!rsTemplateText.EOF)
 			{
 				sMyTemplateText = rsTemplateText.get_Fields("TemplateText").sValue;
-				sMyTemplateText = dorrador.BusinessTasks.CRM.Marketing.Activities.gsGetNewSerialEMailPreview(oClientInfo, "", sMyTemplateText, lMyAddressID, ref sMyMailAddress, lMyContactID,false, lCustomerID);
+				object[] aPreview = { oClientInfo, "", sMyTemplateText, lMyAddressID, sMyMailAddress, lMyContactID, false, lCustomerID };
+				sMyTemplateText = (string)LateCall.goStaticRef(LateCall.sCRMMarketing, LateCall.sCRMMarketing + ".Activities", "gsGetNewSerialEMailPreview", new bool[8], aPreview); sMyMailAddress = (string)aPreview[4];
 
 				sSubject = rsTemplateText.get_Fields("MailTemplateSubject").sValue;
-				sSubject = dorrador.BusinessTasks.CRM.Marketing.Activities.gsSetPlaceholders(oClientInfo, lMyAddressID, lMyContactID, lCustomerID, sSubject,false);
+				sSubject = (string)LateCall.goStatic(LateCall.sCRMMarketing, LateCall.sCRMMarketing + ".Activities", "gsSetPlaceholders", oClientInfo, lMyAddressID, lMyContactID, lCustomerID, sSubject, false);
 			}
 			else
 			{
@@ -530,12 +531,13 @@ namespace dorrador.BusinessTasks.Base.MailTools
 				if (!rsTemplateText.EOF)
 				{
 					sMyTemplateText = rsTemplateText.get_Fields("TemplateText").sValue;
-					sMyTemplateText = dorrador.BusinessTasks.CRM.Marketing.Activities.gsGetNewSerialEMailPreview(oClientInfo, "", sMyTemplateText, lMyAddressID, ref sMyMailAddress, lMyContactID,false, lCustomerID);
+					object[] aPreview = { oClientInfo, "", sMyTemplateText, lMyAddressID, sMyMailAddress, lMyContactID, false, lCustomerID };
+					sMyTemplateText = (string)LateCall.goStaticRef(LateCall.sCRMMarketing, LateCall.sCRMMarketing + ".Activities", "gsGetNewSerialEMailPreview", new bool[8], aPreview); sMyMailAddress = (string)aPreview[4];
 
 					sSubject = rsTemplateText.get_Fields("MailTemplateSubject").sValue;
 					if (oAddressTo != null)
 					{
-						sSubject = dorrador.BusinessTasks.CRM.Marketing.Activities.gsSetPlaceholders(oClientInfo, lMyAddressID, lMyContactID, lCustomerID, sSubject,false);
+						sSubject = (string)LateCall.goStatic(LateCall.sCRMMarketing, LateCall.sCRMMarketing + ".Activities", "gsSetPlaceholders", oClientInfo, lMyAddressID, lMyContactID, lCustomerID, sSubject, false);
 					}
 				}
 			}

@@ -5,7 +5,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
 using System;
 using System.Runtime.CompilerServices;
-using dorrador.Base.Permissions;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 
 namespace dorrador.BusinessTasks.Base.MailTools

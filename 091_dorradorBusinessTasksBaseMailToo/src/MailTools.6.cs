@@ -2,13 +2,12 @@ using System;
 using System.Collections.Generic;
 using System.Text.RegularExpressions;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Email;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Document;
-using dorrador.Sys.File;
 using dorrador.Sys.Permissions;
 
 namespace dorrador.BusinessTasks.Base.MailTools

@@ -5,13 +5,10 @@ using dorrador.Sys.Email;
 using dorrador.Sys.FileObjects;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
-using dorrador.Sys.Print.PdfDocument;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Document;
-using dorrador.FrontendSystem.AspReports;
-using dorrador.FrontendApp.Print;
-using dorrador.BusinessTasks.Sales.OrderTools;
-using dorrador.BusinessTasks.CRM.Marketing;
+using Microsoft.VisualBasic.CompilerServices;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using System.Text;
 using System.Collections.Generic;
 
@@ -152,7 +149,7 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 			string							sBCCComplete		= "";
 
 			// Druckmodus auf PDF setzen
-			oClientInfo.oSessionCache.gbSetValue("AspPrint", "Mode", "Pdf");
+			oClientInfo.oSessionCache.gbSetValue("AspPrint", "Mode", "Pdf", -1);
 
 			int lUseXInvoice = 0;
 			int lCustomerIDOrder = 0;
@@ -296,28 +293,28 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 					#region Belege werden in PDF Dateien umgewandelt
 
 					string[] sArOrder = sArFormID[lidx].Split(';');
-					PDFDocument oPDF = null;
+					object oPDF = null;
 					//Pro PDF mehrere HTML-Seiten hinzufügen
 					foreach(string sForm in sArOrder) {
 						if(sForm.Left(2) == "SR") {
-							SmartReport oReport = new SmartReport();
+							object oReport = LateCall.goNew(LateCall.sAspReports, LateCall.sAspReports + ".SmartReport");
 							// Kennung des Smart-Reports wird aus der FormID (SR...) extrahiert
 							int lReportID = sForm.Mid(3).glCInt();
-							if(oReport.bInitReport(oClientInfo, lReportID, false)) {
+							if((bool)LateCall.goCall(oReport, "bInitReport", oClientInfo, lReportID, false)) {
 								// Beleg-ID als Parameter für alle Bereiche setzen
-								SmartReportFunctions.gbSetFixParamForAllSections(oClientInfo, oReport, "txtOrderID", lOrderID.ToString());
-								oReport.sPrintLanguage = ToolFunctions.gsGetLanguage(oClientInfo, lOrderType, lOrderID);
+								LateCall.goStatic(LateCall.sAspReports, LateCall.sAspReports + ".SmartReportFunctions", "gbSetFixParamForAllSections", oClientInfo, oReport, "txtOrderID", lOrderID.ToString());
+								NewLateBinding.LateSet(oReport, null, "sPrintLanguage", new object[] { LateCall.goStatic(LateCall.sPrint, LateCall.sPrint + ".ToolFunctions", "gsGetLanguage", oClientInfo, lOrderType, lOrderID) }, null, null);
 
-								PDFDocument oTempPDF = ToolFunctions.goGetSmartReportPDF(oClientInfo, oReport.gsGetHTML(), lReportID, lOrderType, lOrderID);
+								object oTempPDF = LateCall.goStatic(LateCall.sPrint, LateCall.sPrint + ".ToolFunctions", "goGetSmartReportPDF", oClientInfo, LateCall.goCall(oReport, "gsGetHTML"), lReportID, lOrderType, lOrderID);
 								// The first rendered form becomes the base document, and every
 								// further form of the same order is appended to it as extra pages.
 								if(oPDF == null) oPDF = oTempPDF;
-								else oPDF.Append(oTempPDF);
+								else LateCall.goCall(oPDF, "Append", oTempPDF);
 							}
 						}
 						else {
 							// Beleg/Bericht HTML String für Mail erzeugen
-							oString = DataFunctions.gfsGetOrderHTML(oClientInfo, lOrderID, sForm.glCInt(), oParams.sEntity, false, 100);
+							oString = (FastString)LateCall.goStatic(LateCall.sPrint, LateCall.sPrint + ".DataFunctions", "gfsGetOrderHTML", oClientInfo, lOrderID, sForm.glCInt(), oParams.sEntity, false, 100);
 							sHTML = oString.sString;
 							oString = null;
 
@@ -332,10 +329,10 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 
 							// pdf-Document erzeugen & anhängen
 							try {	
-								PDFDocument oTempPdf = null;
-								oTempPdf = ToolFunctions.goCreatePDFDocument(oClientInfo, sForm.glCInt(), sHTML, 0, 0, false, lOrderType, lOrderID);
+								object oTempPdf = null;
+								oTempPdf = LateCall.goStatic(LateCall.sPrint, LateCall.sPrint + ".ToolFunctions", "goCreatePDFDocument", oClientInfo, sForm.glCInt(), sHTML, 0, 0, false, lOrderType, lOrderID);
 								if(oPDF == null) oPDF = oTempPdf;
-								else oPDF.Append(oTempPdf);
+								else LateCall.goCall(oPDF, "Append", oTempPdf);
 							}
 							catch(Exception) {}
 
@@ -353,7 +350,7 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 						sMailPath = oClientInfo.sDocPath + "\\" + oClientInfo.oClientProperties.get_sCurrentDatabase(true);
 					}
 					if (sOrderNumber.bIsNotNullOrEmpty()) {
-						sOrderNumber					= ToolFunctions.gsReplaceDocFileNameChars(oClientInfo, sOrderNumber);
+						sOrderNumber					= (string)LateCall.goStatic(LateCall.sPrint, LateCall.sPrint + ".ToolFunctions", "gsReplaceDocFileNameChars", oClientInfo, sOrderNumber);
 					}
 
 					// Spaces are removed so the order number can serve as the temporary file name.
@@ -393,19 +390,19 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 					// content.
 					SysEvents.gbRaiseBeforeEventObject(oClientInfo, "MailAsPdf", "OnPDFCreated", "", oPDFData);
 
-					oPDF.bSaveToFile(sMailPath);
-					oPDF.bClear();
+					LateCall.goCall(oPDF, "bSaveToFile", sMailPath);
+					LateCall.goCall(oPDF, "bClear");
 					oPDF = null;
 					#endregion
 
 					int lDocID = 0;
 
 					string sFileDesc = "";
-					sFileDesc = ToolFunctions.gsGetOrderDocumentDesc(oClientInfo, oParams.sEntity, lOrderID, sFileDesc);
+					sFileDesc = (string)LateCall.goStatic(LateCall.sPrint, LateCall.sPrint + ".ToolFunctions", "gsGetOrderDocumentDesc", oClientInfo, oParams.sEntity, lOrderID, sFileDesc);
 
 					if(sFileDesc.bIsNullOrEmpty()) sFileDesc = sOrderNumber.Replace(" ", "") + ".pdf";
 					// The check ignores case, so "X.PDF" is kept and "X" becomes "X.pdf".
-					if(sFileDesc.LCase().Right(4) != ".pdf") sFileDesc += ".pdf";
+					if(StringFunctions.Right(sFileDesc.LCase(), 4) != ".pdf") sFileDesc += ".pdf";
 
 					// Only consecutive duplicate names are numbered. For example, R1.pdf, R1.pdf,
 					// R1.pdf become R1.pdf, R1_1.pdf, R1_2.pdf. The name R1.pdf appearing again
@@ -448,7 +445,7 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 						//in den Properties eingestellt worden ist.
 						string sPermissionGroup = GeneralProperties.gsGetGeneralProperty(oClientInfo, "OrderMailDocumentPermissionGroup");
 						if (!string.IsNullOrEmpty(sPermissionGroup)) {
-							DocPermissions.gbAddDocPermissionGroup(oClientInfo, lDocID, Permissions.wfEnumPermissions.Read, sPermissionGroup);
+							DocPermissions.gbAddDocPermissionGroup(oClientInfo, lDocID, Permissions.wfEnumPermissions.wfPermissionReadOnly, sPermissionGroup);
 						}
 
 						string sDocumentGroup = GeneralProperties.gsGetGeneralProperty(oClientInfo, "OrderMailDocumentGroup");
@@ -488,7 +485,7 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 					// property. Only -1 makes the XML include attachments.
 					if(lAddAttachments == 0) lAddAttachments = GeneralProperties.glGetGeneralProperty(oClientInfo, "XInvoice_AddAttachments");
 
-					String sZUGFeRDPDFContent = ZUGFeRDExport.gsGetZUGFeRDContent(oClientInfo, lOrderID, ZUGFeRDEnums.wfOrderType.wfOrderTypeInvoice, lLevelcode, lAddAttachments == -1);
+					String sZUGFeRDPDFContent = (string)LateCall.goStatic(LateCall.sOrderTools, LateCall.sOrderTools + ".ZUGFeRDExport", "gsGetZUGFeRDContent", oClientInfo, lOrderID, LateCall.goEnum(LateCall.sOrderTools, LateCall.sOrderTools + ".ZUGFeRDEnums+wfOrderType", "wfOrderTypeInvoice"), lLevelcode, lAddAttachments == -1);
 
 					if(sZUGFeRDPDFContent.bIsNotNullOrEmpty()) {
 						// gefunden -> Einfügen in die Mail ...
@@ -501,7 +498,7 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 						}
 						if(sFileName.Contains("$1")) {
 							String sDocOrderNumber = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + lOrderID.ToString(), "");
-							sFileName = sFileName.Replace("$1", FrontendApp.Print.ToolFunctions.gsReplaceDocFileNameChars(oClientInfo, sDocOrderNumber));
+							sFileName = sFileName.Replace("$1", (string)LateCall.goStatic(LateCall.sPrint, LateCall.sPrint + ".ToolFunctions", "gsReplaceDocFileNameChars", oClientInfo, sDocOrderNumber));
 						}
 						// EndsWith is case-sensitive here, so "x.XML" still gets ".xml" appended.
 						if(!sFileName.EndsWith(".xml")) {
@@ -532,8 +529,9 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 			// Serial-mail placeholders are filled only when an address is known. The preview can
 			// also complete the To field through sToComplete.
 			if(lAddressID > 0) {
-				sInfoBody = Activities.gsGetNewSerialEMailPreview(oClientInfo, "", sInfoBody, lAddressID, ref sToComplete, lContactID, false, lCustomerID);
-				sSubject = Activities.gsSetPlaceholders(oClientInfo, lAddressID, lContactID, lCustomerID, sSubject, false);
+				object[] aPreview = { oClientInfo, "", sInfoBody, lAddressID, sToComplete, lContactID, false, lCustomerID };
+				sInfoBody = (string)LateCall.goStaticRef(LateCall.sCRMMarketing, LateCall.sCRMMarketing + ".Activities", "gsGetNewSerialEMailPreview", new bool[8], aPreview); sToComplete = (string)aPreview[4];
+				sSubject = (string)LateCall.goStatic(LateCall.sCRMMarketing, LateCall.sCRMMarketing + ".Activities", "gsSetPlaceholders", oClientInfo, lAddressID, lContactID, lCustomerID, sSubject, false);
 			}
 
 			// An empty sender falls back to the default address. This can still be empty when no

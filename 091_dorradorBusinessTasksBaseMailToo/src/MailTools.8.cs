@@ -2,7 +2,7 @@ using System;
 using System.Linq;
 using System.Text.RegularExpressions;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using static dorrador.Sys.Data.Extensions;
 using static dorrador.Sys.Tools.DataTypeFunctions;
 using static dorrador.Sys.Tools.StringFunctions;

@@ -4,12 +4,11 @@ using System.Linq;
 
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
-using dorrador.Sys.File;
 using dorrador.Sys.Data;
 using dorrador.Sys.Email;
-using dorrador.Sys.XML;
-using dorrador.FrontendSystem.BaseGeneral;
+using dorrador.Sys.Xml;
 using dorrador.FrontendSystem.AspDialog;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.MailTools
 {

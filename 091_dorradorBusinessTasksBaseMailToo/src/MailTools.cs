@@ -3,14 +3,9 @@ using System.Linq;
 using System.Text;
 using System.Net.Mail;
 using dorrador.Sys.Data;
-using dorrador.Sys.DataTools;
-using dorrador.Sys.DataTools.ComEvents;
-using dorrador.Sys.Documents;
 using dorrador.Sys.Email;
 using dorrador.Sys.Permissions;
-using dorrador.Sys.UITools;
 
-using dorrador.Sys.File;
 
 
 using System.Net.NetworkInformation;
@@ -18,7 +13,6 @@ using System.Net.NetworkInformation;
 using dorrador.Sys;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Properties;
 using System.Net.Mime;
 
 namespace dorrador.BusinessTasks.Base.MailTools

@@ -3,6 +3,7 @@ using dorrador.Sys.Email;
 using dorrador.Sys.Main;
 
 using dorrador.Sys.Tools;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.MailTools
 {

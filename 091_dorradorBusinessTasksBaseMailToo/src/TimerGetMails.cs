@@ -1,17 +1,12 @@
 using System;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Email;
-using dorrador.BusinessTasks.Base.Administration;
-using dorrador.BusinessTasks.Base.Document;
 using System.Net.NetworkInformation;
-using dorrador.BusinessTasks.EMail;
-using dorrador.BusinessTasks.Base.Administration.SysConfig;
-using dorrador.BusinessTasks.Base.Administration.SysEditAssistent;
-using dorrador.Sys.File;
 using dorrador.Sys.Permissions;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.MailTools
 {

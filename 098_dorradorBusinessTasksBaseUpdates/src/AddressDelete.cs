@@ -1,7 +1,7 @@
 #region Imports
 
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using wfControl2 = dorrador.Sys.Main.EntitiesT;
 

@@ -1,8 +1,9 @@
 #region Imports
 
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
+using dorrador.Sys.Tools;
 
 #endregion
 
@@ -53,7 +54,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 																		.gsStr2Sql(),
 																	"",
 																	wfEnumDataSources
-																		.wfModuleList );
+																		.wfDataSourceSystem );
 					// Read before the delete, while the owning record still exists; 0 means the
 					// record has no address.
 					lAddressID = DataMethods.glGetDBValue( oClientInfo, "AddressID", sDBTableName, sClause, 0,

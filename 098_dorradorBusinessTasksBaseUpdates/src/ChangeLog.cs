@@ -4,7 +4,7 @@ using System;
 using System.Linq;
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using wfControl2 = dorrador.Sys.Data.DataTools;
@@ -201,7 +201,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 					  " VALUES (" + lLogID + "," +
 					  lEntityID + "," +
 					  lEntityRecordID + "," +
-					  DateTime.Now.gsDateTime2Sql() + "," +
+					  DataTools.gsDateTime2Sql(DateTime.Now) + "," +
 					  oClientInfo.oClientProperties.sCurrentUser.gsStr2Sql() + "," +
 					  lActionType + "," +
 					  sEntityName.gsStr2Sql() + ")";

@@ -131,12 +131,12 @@ namespace dorrador.BusinessTasks.Base.Updates.General
             // The description is cut to 30 characters before it is stored in RecordDesc; an empty
             // one becomes the translated "leer" in parentheses.
             sRecordDesc = Entities.gsGetEntityDesc(oClientInfo, sEntity, lRecordID, (int)PublicConstants.cwfEntDescTypes.entdScreen);
-            if (Extensions.bIsNullOrEmpty(sRecordDesc))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sRecordDesc))
                 sRecordDesc = "(" + Dictionary.gsTranslate(oClientInfo, "leer") + ")";
             else if (Len(sRecordDesc) > 30)
                 sRecordDesc = Left(sRecordDesc, 30);
 
-            if (Extensions.bIsNullOrEmpty(sUserName))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sUserName))
                 sUserName = oClientInfo.oClientProperties.sCurrentUser;
 
             // Gibt es für diesen Text in diesem Aufruf bereits einen ChangeLogEintrag?
@@ -170,7 +170,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 
             // Es müssen zusätzliche ChangeLog-Einträge erstellt werden, also sind auf jeden Fall die
             // Feldnamen vorhanden.	
-            if (Extensions.bIsNullOrEmpty(sFields))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sFields))
                 return true;
 
             asFields = Split(sFields, "$;$");
@@ -295,13 +295,13 @@ namespace dorrador.BusinessTasks.Base.Updates.General
                 sEntity, 
                 lRecordID, 
                 (int)PublicConstants.cwfEntDescTypes.entdScreen);
-            if (Extensions.bIsNullOrEmpty(sRecordDesc))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sRecordDesc))
                 sRecordDesc = "(" + Dictionary.gsTranslate(oClientInfo, "leer") + ")";
             else if (Len(sRecordDesc) > 30)
                 sRecordDesc = Left(sRecordDesc, 30);
 
             // Wenn Silent, dann soll Silent-User genommen werden.
-            if (Extensions.bIsNullOrEmpty(sUserName))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sUserName))
                 sUserName = oClientInfo.oClientProperties.sCurrentUser;
 
             // Gibt es für diesen Text in diesem Aufruf bereits einen ChangeLogEintrag?
@@ -324,7 +324,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
                         DataTools.gsStr2Sql(sUserName) + "," +
                         lActionType + "," +
                         DataTools.gsStr2Sql(sRecordDesc) +
-                        "," + Extensions.gs2Sql(sTable) +
+                        "," + Sys.Data.Extensions.gs2Sql(sTable) +
                         ")";
                 DataMethods2.glDBExecute(oClientInfo, sSQL);
                 oClientInfo.oSessionCache.gbSetValue("ChangeLog", "Change", "LastMainLogID", 0);
@@ -422,13 +422,13 @@ namespace dorrador.BusinessTasks.Base.Updates.General
                 sEntity, 
                 lRecordID, 
                 (int)PublicConstants.cwfEntDescTypes.entdScreen);
-            if (Extensions.bIsNullOrEmpty(sRecordDesc))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sRecordDesc))
                 sRecordDesc = "(" + Dictionary.gsTranslate(oClientInfo, "leer") + ")";
             else if (Len(sRecordDesc) > 30)
                 sRecordDesc = Left(sRecordDesc, 30);
 
             // Wenn Silent, dann soll Silent-User genommen werden.
-            if (Extensions.bIsNullOrEmpty(sUserName))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sUserName))
                 sUserName = oClientInfo.oClientProperties.sCurrentUser;
 
             // Gibt es für diesen Text in diesem Aufruf bereits einen ChangeLogEintrag?
@@ -449,7 +449,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
                         DataTools.gsStr2Sql(sUserName) + "," +
                         lActionType + "," +
                         DataTools.gsStr2Sql(sRecordDesc) +
-                        "," + Extensions.gs2Sql(sTable) +
+                        "," + Sys.Data.Extensions.gs2Sql(sTable) +
                         ")";
                 DataMethods2.glDBExecute(oClientInfo, sSQL);
                 oClientInfo.oSessionCache.gbSetValue("ChangeLog", "Change", "LastMainLogID", 0);
@@ -459,7 +459,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 
             // Es müssen zusätzliche ChangeLog-Einträge erstellt werden, also sind auf jeden Fall die
             // Feldnamen vorhanden.	
-            if (Extensions.bIsNullOrEmpty(sFields))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sFields))
                 return true;
 
             asFields = Split(sFields, "$;$");
@@ -570,13 +570,13 @@ namespace dorrador.BusinessTasks.Base.Updates.General
                     (int)PublicConstants.cwfEntDescTypes.entdDependencies);
             // An empty description is stored as "*" here, unlike the translated placeholder used
             // for inserts and changes.
-            if (Extensions.bIsNullOrEmpty(sRecordDesc))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sRecordDesc))
                 sRecordDesc = "*";
             else if (Len(sRecordDesc) > 30)
                 sRecordDesc = Left(sRecordDesc, 30);
 
             // Wenn Silent, dann soll Silent-User genommen werden.
-            if (Extensions.bIsNullOrEmpty(sUserName))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sUserName))
                 sUserName = oClientInfo.oClientProperties.sCurrentUser;
 
             // Hauptlogeintrag schreiben
@@ -636,14 +636,14 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 
             foreach (Field oFld in rsNew.Fields)
             {
-                if (Extensions.bIsNotNullOrEmpty(oFld.sValue))
+                if (Sys.Data.Extensions.bIsNotNullOrEmpty(oFld.sValue))
                 {
                     sFields = sFields + "$;$" + oFld.Name;
                     sValueNew = sValueNew + "$;$" + oFld.sValue;
                 }
             }
 
-            if (Extensions.bIsNullOrEmpty(sFields))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sFields))
                 return true;
 
             // Mid from position 4 strips the leading "$;$"; for example "$;$Name$;$City" becomes
@@ -679,14 +679,14 @@ namespace dorrador.BusinessTasks.Base.Updates.General
             for (i = 0; i <= oDynNew.lPropertyCount - 1; i++)
             {
                 prop = oDynNew.get_oProperty(i);
-                if (Extensions.bIsNotNullOrEmpty(DataTypeFunctions.gsCStr(prop.vntValue)))
+                if (Sys.Data.Extensions.bIsNotNullOrEmpty(DataTypeFunctions.gsCStr(prop.vntValue)))
                 {
                     sFields = sFields + "$;$" + prop.sName;
                     sValueNew = sValueNew + "$;$" + DataTypeFunctions.gsCStr(prop.vntValue);
                 }
             }
 
-            if (Extensions.bIsNullOrEmpty(sFields))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sFields))
                 return true;
 
             sFields = Mid(sFields, 4);
@@ -754,9 +754,9 @@ namespace dorrador.BusinessTasks.Base.Updates.General
                 sByteValNew = DataTypeFunctions.gsCStr(rsNew.get_Item(sFieldName).sValue);
                 // Null on either side is treated as an empty string, so a change from null to ""
                 // counts as unchanged.
-                if (Extensions.bIsNull(sByteVal))
+                if (sByteVal == null)
                     sByteVal = "";
-                if (Extensions.bIsNull(sByteValNew))
+                if (sByteValNew == null)
                     sByteValNew = "";
 
                 // ChangeUser and ChangeDate are excluded because they change on every save and
@@ -772,7 +772,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
                 }
             }
 
-            if (Extensions.bIsNullOrEmpty(sFields))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sFields))
                 return true;
 
             sFields = Mid(sFields, 4);
@@ -828,7 +828,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
                 }
             }
 
-            if (Extensions.bIsNullOrEmpty(sFields))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sFields))
                 return true;
 
             sFields = Mid(sFields, 4);

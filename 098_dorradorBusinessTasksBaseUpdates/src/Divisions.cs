@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
             sRecordID = oUpdate.sRecordID;
             // Falls back to the new record ID, for a record that is being created; a non-numeric
             // or missing ID gives 0 and nothing is saved.
-            if (Extensions.bIsNullOrEmpty(sRecordID))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sRecordID))
                 sRecordID = oUpdate.sNewRecordID;
             lRecordID = DataTypeFunctions.glCInt(sRecordID);
             if (lRecordID == 0)

@@ -5,6 +5,7 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.Updates.General
 {
@@ -38,8 +39,8 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 				return false;
 			}
-			sTable = rsTable.Fields["GeneralTable"].sValue;
-			var sDatasourceConstraintError = (PublicEnums.wfEnumDataSources)rsTable.Fields["GeneralDataSource"].lValue;
+			sTable = rsTable.get_Fields("GeneralTable").sValue;
+			var sDatasourceConstraintError = (PublicEnums.wfEnumDataSources)rsTable.get_Fields("GeneralDataSource").lValue;
 
 			// alles gut => Änderungen in DB SQL-Tabelle schreiben
 
@@ -51,7 +52,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				// es gibt noch keine Recordid
 				if (oUpdate.sRecordID.bIsNullOrEmpty())
 				{
-					if (!TableDefFunctions.gbBuildUpdateExpression(oClientInfo, "<values></values>", oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/" + rsTable.Fields["GeneralTemplate"].sValue, ref sUpdateFields, ref sMsg, true))
+					if (!TableDefFunctions.gbBuildUpdateExpression(oClientInfo, "<values></values>", oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/" + rsTable.get_Fields("GeneralTemplate").sValue, ref sUpdateFields, ref sMsg, true))
 					{
 						sMsg = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, sTable, sMsg);
 						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
@@ -60,7 +61,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				}
 
 				// Recordid ist vorhanden
-				else if (!TableDefFunctions.gbBuildUpdateExpression(oClientInfo, oUpdate.sXmlOrigValues, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/" + rsTable.Fields["GeneralTemplate"].sValue, ref sUpdateFields, ref sMsg, true))
+				else if (!TableDefFunctions.gbBuildUpdateExpression(oClientInfo, oUpdate.sXmlOrigValues, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/" + rsTable.get_Fields("GeneralTemplate").sValue, ref sUpdateFields, ref sMsg, true))
 				{
 					sMsg = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, sTable, sMsg);
 					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
@@ -69,7 +70,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				}
 
 				// Unique-Check the Template entsprechend Unique-Flag
-				if (!mbCheckUnique(oClientInfo, oUpdate, rsTable.Fields["GeneralTemplate"].sValue, ref sMsg, true))
+				if (!mbCheckUnique(oClientInfo, oUpdate, rsTable.get_Fields("GeneralTemplate").sValue, ref sMsg, true))
 				{
 					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
@@ -95,18 +96,18 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 					if (sDBDefaultClause.bIsNotNullOrEmpty()) sDBDefaultClause = sDBDefaultClause + " AND ";
 
 					// AND Bedingung bauen
-					switch (rsTable.Fields["GeneralIndexType"].lValue)
+					switch (rsTable.get_Fields("GeneralIndexType").lValue)
 					{
 						case 0:
-							sDBDefaultClause = sDBDefaultClause + rsTable.Fields["GeneralIndex"].sValue + "=" + DataTools.gsStr2Sql(sRecordID);
+							sDBDefaultClause = sDBDefaultClause + rsTable.get_Fields("GeneralIndex").sValue + "=" + DataTools.gsStr2Sql(sRecordID);
 							break;
 						case 1:
-							sDBDefaultClause = sDBDefaultClause + rsTable.Fields["GeneralIndex"].sValue + "=" + DataTypeFunctions.glCInt(sRecordID);
+							sDBDefaultClause = sDBDefaultClause + rsTable.get_Fields("GeneralIndex").sValue + "=" + DataTypeFunctions.glCInt(sRecordID);
 							break;
 					}
 
 					// ChangeDate und ChangeUser updaten
-					if (rsTable.Fields["ChangeDateAuto"].lValue != 0)
+					if (rsTable.get_Fields("ChangeDateAuto").lValue != 0)
 					{
 						sUpdateFields = sUpdateFields + ", ChangeDate=" + DataTools.gsDateTime2Sql(DateTime.Now);
 						sUpdateFields = sUpdateFields + ", ChangeUser=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser);
@@ -138,7 +139,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 					}
 
 					// Unique-Check the Template entsprechend Unique-Flag
-					if (!mbCheckUnique(oClientInfo, oUpdate, rsTable.Fields["GeneralTemplate"].sValue, ref sMsg, false))
+					if (!mbCheckUnique(oClientInfo, oUpdate, rsTable.get_Fields("GeneralTemplate").sValue, ref sMsg, false))
 					{
 							oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 							return false;
@@ -150,7 +151,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 			// gibt es noch nicht => neu einfügen
 			else
 			{
-				if (!TableDefFunctions.gbBuildInsertExpression(oClientInfo, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/" + rsTable.Fields["GeneralTemplate"].sValue, ref sNewFields, ref sUpdateFields, ref sMsg, true))
+				if (!TableDefFunctions.gbBuildInsertExpression(oClientInfo, oUpdate.sXmlNewValues, oUpdate.sAppPath + "/ie50/" + rsTable.get_Fields("GeneralTemplate").sValue, ref sNewFields, ref sUpdateFields, ref sMsg, true))
 				{
 					sMsg = BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, sTable, sMsg);
 					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
@@ -159,7 +160,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				}
 
 				// Unique-Check the Template entsprechend Unique-Flag
-				if (!mbCheckUnique(oClientInfo, oUpdate, rsTable.Fields["GeneralTemplate"].sValue, ref sMsg, true))
+				if (!mbCheckUnique(oClientInfo, oUpdate, rsTable.get_Fields("GeneralTemplate").sValue, ref sMsg, true))
 				{
 					oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return false;
@@ -168,7 +169,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				if (sNewFields.bIsNotNullOrEmpty())
 				{
 					// default ChangeDate und ChangeUser einfügen
-					if (rsTable.Fields["ChangeDateAuto"].lValue != 0)
+					if (rsTable.get_Fields("ChangeDateAuto").lValue != 0)
 					{
 						if (StringFunctions.InStr(1, sNewFields, "CreationDate", true) == 0)
 						{
@@ -180,7 +181,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 							sNewFields = sNewFields + ",CreationUser";
 							sUpdateFields = sUpdateFields + "," + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser);
 						}
-						if (rsTable.Fields["ChangeDateAuto"].lValue == 2)
+						if (rsTable.get_Fields("ChangeDateAuto").lValue == 2)
 						{
 							if (StringFunctions.InStr(1, sNewFields, "ChangeDate", true) == 0)
 							{
@@ -197,10 +198,10 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 					}
 
 					// Indexfeld füllen falls automatisch gewünscht
-					if (rsTable.Fields["GeneralIndexAuto"].lValue != 0)
+					if (rsTable.get_Fields("GeneralIndexAuto").lValue != 0)
 					{
 						sRecordID = DataTypeFunctions.gsCStr(RecordID.glGetNextRecordID(oClientInfo, sTable, sDatasourceConstraintError));
-						sSelect = "INSERT INTO " + sTable + "(" + rsTable.Fields["GeneralIndex"].sValue + "," + sNewFields + ")VALUES (" + sRecordID + "," + sUpdateFields + ")";
+						sSelect = "INSERT INTO " + sTable + "(" + rsTable.get_Fields("GeneralIndex").sValue + "," + sNewFields + ")VALUES (" + sRecordID + "," + sUpdateFields + ")";
 
 					}
 
@@ -208,7 +209,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 					else
 					{
 						sXmlNewDoc = XmlFunctions.gsXmlConvertFromDialog(oUpdate.sXmlNewValues);
-						sRecordID = XmlFunctions.gsGetXMLText(sXmlNewDoc, rsTable.Fields["GeneralIndex"].sValue, "");
+						sRecordID = XmlFunctions.gsGetXMLText(sXmlNewDoc, rsTable.get_Fields("GeneralIndex").sValue, "");
 						sSelect = "INSERT INTO " + sTable + "(" + sNewFields + ")VALUES (" + sUpdateFields + ")";
 					}
 
@@ -238,7 +239,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 					}
 
 					// Unique-Check the Template entsprechend Unique-Flag
-					if (!mbCheckUnique(oClientInfo, oUpdate, rsTable.Fields["GeneralTemplate"].sValue, ref sMsg, false))
+					if (!mbCheckUnique(oClientInfo, oUpdate, rsTable.get_Fields("GeneralTemplate").sValue, ref sMsg, false))
 					{
 						oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 						return false;
@@ -296,8 +297,8 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 				return true;
 
 			if (rsEntity.get_Item("UniqueField").sValue.bIsNullOrEmpty())
-				sField = rsEntity.Fields["ExternalIndexField"].sValue;
-			else sField = rsEntity.Fields["UniqueField"].sValue;
+				sField = rsEntity.get_Fields("ExternalIndexField").sValue;
+			else sField = rsEntity.get_Fields("UniqueField").sValue;
 			value = XmlFunctions.gsGetXMLText(oUpdate.sXmlNewValues, "txt" + sField, "");
 			if (value.bIsNullOrEmpty())
 				return true;

@@ -3,7 +3,7 @@ using dorrador.BusinessTasks.Base.Updates;
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
 using dorrador.Sys.Data;
 using dorrador.Sys.Xml;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 
 namespace dorrador.BusinessTasks.Base.Updates.General

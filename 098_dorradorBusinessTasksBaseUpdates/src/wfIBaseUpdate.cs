@@ -43,7 +43,7 @@ namespace dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate
 		{
 			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "BusinessComponent,BusinessTask", "tsBaseEditUpdates",
 				"BaseEditName=" + DataTools.gsStr2Sql(oUpdate.sEditName) + " AND PageIndex=" + oUpdate.lPageIndex, "", "UpdateIndex",
-				PublicEnums.wfEnumDataSources.wfDataSourceData);
+				Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rs.EOF)
 			{
 				var oPlugIn = (IBaseUpdate)BasicFunctions.CreateObject(rs["BusinessComponent"].sValue, rs["BusinessTask"].sValue);

@@ -30,8 +30,8 @@ namespace dorrador.BusinessTasks.Accounting.Konfipay {
         /// <param name="sId">PayPal ClientId des Accounts, meistens Mail</param>
         /// <param name="sPwd">PayPal Secret des Accounts</param>
         public PayPalService(ClientInfo oClientInfo, string sId, string sPwd, bool bLive) {
-            mInitMode(bLive);
             moClientInfo = oClientInfo;
+            mInitMode(bLive);
             moCredentials = new Credentials() { UUID = sId, Password = sPwd  };
             GetAccessToken();
         }
@@ -48,6 +48,10 @@ namespace dorrador.BusinessTasks.Accounting.Konfipay {
                 msMode = "sandbox";
                 msPage = "https://api.sandbox.paypal.com";
             }
+            // A configured URL overrides the host of the mode (as BaseKonfipay_URL does for Konfipay).
+            string sURL = Sys.Main.User.gsGetUserPreference(moClientInfo, "BasePayPal_URL", false, false, "");
+            if (!string.IsNullOrEmpty(sURL))
+                msPage = sURL.TrimEnd('/');
         }
 
 
@@ -56,6 +60,7 @@ namespace dorrador.BusinessTasks.Accounting.Konfipay {
             Dictionary<string, string> sdkConfig = new Dictionary<string, string>();
             sdkConfig.Add("mode", msMode);
             sdkConfig.Add("Accept-Language", "de_DE");
+            sdkConfig.Add("endpoint", msPage);
 
             // The SDK token has the form "Bearer ...", which is why it is sent as the
             // Authorization header without a prefix.

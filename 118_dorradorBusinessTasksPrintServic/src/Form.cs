@@ -2,12 +2,10 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using dorrador.Sys.FileObjects;
-using dorrador.Sys.TableStructures;
 using dorrador.Sys.Permissions;
 using System;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
-using dorrador.Sys.Web;
 
 
 

@@ -7,6 +7,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Permissions;
 using dorrador.BusinessTasks.wfIBatchPrintState;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 namespace dorrador.BusinessTasks.PrintServices
 {
     public class ToolFunctions
@@ -634,7 +635,7 @@ namespace dorrador.BusinessTasks.PrintServices
                 oXML.loadXML(DataMethods.gsGetDBValue(oClientInfo, "Parameter", "tsPrintBatch", "BatchDataID=" + DataTypeFunctions.glCInt(sBatchDataID)));
                 oRoot = oXML.selectSingleNode("//Params");
                 for (iDircounter = 0; iDircounter <= oRoot.childNodes().length - 1; iDircounter++)
-                    sQueryString = sQueryString + "&" + oRoot.childNodes().get_item(iDircounter).nodeName + "=" + oRoot.childNodes().get_item(iDircounter).text;
+                    sQueryString = sQueryString + "&" + oRoot.childNodes()[iDircounter].nodeName + "=" + oRoot.childNodes()[iDircounter].text;
                 sQueryString = "?" + sQueryString;
                 // The empty start "?" followed by the first "&" is collapsed, which leaves a
                 // single "?".

@@ -5,6 +5,7 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 
 using dorrador.Sys.Data;
+using static dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Stock.StockValuation
 {

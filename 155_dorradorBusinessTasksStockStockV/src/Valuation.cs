@@ -7,6 +7,7 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.BusinessTasks.Purchase.Prices;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using static dorrador.Sys.Tools.DataTypeFunctions;
 
 namespace dorrador.BusinessTasks.Stock.StockValuation
@@ -241,7 +242,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                     oClientInfo.oSessionCache.gbSetValue("Stock", "DivisionCount", "All", mlDivisionCount);
                 }
                 if (oClientInfo.oSessionCache.gbExistsValue("Stock", "DivisionDependency", DataTypeFunctions.gsCStr(mlProductID)))
-                    mbDivisionDependency = DataTypeFunctions.gbCBool(oClientInfo.oSessionCache.glGetValue("Stock", "DivisionDependency", DataTypeFunctions.gsCStr(mlProductID)));
+                    mbDivisionDependency = DataTypeFunctions.gbCBool(oClientInfo.oSessionCache.glGetValue("Stock", "DivisionDependency", DataTypeFunctions.gsCStr(mlProductID), 0));
                 else
                 {
                     mbDivisionDependency = DataMethods.gbGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID=" + mlProductID, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -405,7 +406,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
             {
                 mlWarehouseID = lWarehouseID;
                 if (oClientInfo.oSessionCache.gbExistsValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(mlWarehouseID)))
-                    lMainParentID = oClientInfo.oSessionCache.glGetValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(mlWarehouseID));
+                    lMainParentID = oClientInfo.oSessionCache.glGetValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(mlWarehouseID), 0);
                 else
                 {
                     lMainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + mlWarehouseID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -652,7 +653,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
             {
                 int lMainParentID;
                 if (oClientInfo.oSessionCache.gbExistsValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(mlWarehouseID)))
-                    lMainParentID = oClientInfo.oSessionCache.glGetValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(mlWarehouseID));
+                    lMainParentID = oClientInfo.oSessionCache.glGetValue("Stock", "MainParentID", DataTypeFunctions.gsCStr(mlWarehouseID), 0);
                 else
                 {
                     lMainParentID = DataMethods.glGetDBValue(oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" + mlWarehouseID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -1021,7 +1022,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
             string sDebug = "";
             try
             {
-                s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDays", 0);
+                s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDays", lDivision: 0);
                 if (s == "-1")
                 {
                     mcAveragePurchasePrice = 0.0m;
@@ -1054,7 +1055,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                 if (DataTypeFunctions.glCInt(s) != 0)
                     sClauseJournal += " AND tdStockJournalMain.MovementDate >= " + DataTools.gsDate2Sql(DateTime.Now.AddDays(-DataTypeFunctions.glCInt(s)));
                 sDebug = sDebug + sClauseJournal + StringFunctions.vbCrLf();
-                s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDate", 0);
+                s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDate", lDivision: 0);
                 sDebug = sDebug + s + StringFunctions.vbCrLf();
                 if (DataTypeFunctions.gbDate(s))
                     sClauseJournal += " AND tdStockJournalMain.MovementDate >= " + DataTools.gsDate2Sql(s);
@@ -1109,10 +1110,10 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                     }
                     if (!bAllDivision)
                         sClauseJournal = sClauseJournal.gsClauseAnd("sd.DivisionNr=" + mlDivisionNr);
-                    s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDays", 0);
+                    s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDays", lDivision: 0);
                     if (DataTypeFunctions.glCInt(s) != 0)
                         sClauseJournal += " AND sd.PurchaseDate >= " + DataTools.gsDate2Sql(DateTime.Now.AddDays(-DataTypeFunctions.glCInt(s)));
-                    s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDate", 0);
+                    s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDate", lDivision: 0);
                     if (DataTypeFunctions.gbDate(s))
                         sClauseJournal += " AND sd.PurchaseDate >= " + DataTools.gsDate2Sql(s);
                     rsTmp = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(sd.TurnOver) as SumPrice, sum(sd.Quantity) as Quantity", sTablesJournal, sClauseJournal, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -1459,10 +1460,10 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                     sTablesStock += " inner join tdProductVariants on tdProductVariants.VariantID=tdStockJournalWarehouse.VariantID";
                     sClauseStock += " AND MainVariantID= " + lVariantID;
                 }
-                s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDays", 0);
+                s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDays", lDivision: 0);
                 if (Convert.ToDouble(s) != 0)
                     sClauseStock += " AND tdStockJournalMain.MovementDate >= " + DataTools.gsDate2Sql(DateTime.Now.AddDays(-Convert.ToDouble(s)));
-                s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDate", 0);
+                s = GeneralProperties.gsGetGeneralProperty(oClientInfo, "Stock_ValuationDate", lDivision: 0);
                 if (DataTypeFunctions.gbDate(s))
                     sClauseStock += " AND tdStockJournalMain.MovementDate >= " + DataTools.gsDate2Sql(s);
                 rsTmp = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(tdStockJournalWarehouse.QuantityAdded * tdStockJournalMain.Price) as SumPrice, sum(tdStockJournalWarehouse.QuantityAdded) as Quantity", sTablesStock, sClauseStock, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -1848,8 +1849,8 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
             try
             {
                 mlProductID = oProps.get_lProp("ProductID", 0);
-                mcNewQuantity = oProps.get_cProp("NewQuantity");
-                mcNewPrice = oProps.get_cProp("NewPrice");
+                mcNewQuantity = oProps["NewQuantity"];
+                mcNewPrice = oProps["NewPrice"];
                 mbAdd = oProps.get_bProp("Add", false);
                 mbRemove = oProps.get_bProp("Remove", false);
                 mbChangeEK = oProps.get_bProp("ChangeEK", false);
@@ -1861,10 +1862,10 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                 mbPositionChanged = oProps.get_bProp("Changed", false);
                 mbFromInvoice = oProps.get_bProp("FromInvoice", false);
                 mbTransferWarehouse = oProps.get_bProp("TransferWarehouse", false);
-                mcMainOldPrice = oProps.get_cProp("MainOldPrice");
-                mcMainNewPrice = oProps.get_cProp("MainNewPrice");
-                mcMainOldQuantity = oProps.get_cProp("MainOldQuantity");
-                mcMainNewQuantity = oProps.get_cProp("MainNewQuantity");
+                mcMainOldPrice = oProps["MainOldPrice"];
+                mcMainNewPrice = oProps["MainNewPrice"];
+                mcMainOldQuantity = oProps["MainOldQuantity"];
+                mcMainNewQuantity = oProps["MainNewQuantity"];
                 mlJournalMainID = oProps.get_lProp("JournalMainID", 0);
                 mlJournalWarehouseID = oProps.get_lProp("JournalWarehouseID", 0);
                 mlDivisionNr = oProps.get_lProp("DivisionNr", 0);

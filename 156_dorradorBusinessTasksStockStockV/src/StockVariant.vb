@@ -335,10 +335,10 @@ Partial Public Class StockVariant
                 If sDesc <> "" Then
                     sDesc &= " / " & _
                     gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "DimensionID=" & gsStr2Sql(sCombItem(0)) & _
-                            " AND ValueID=" & gsStr2Sql(sCombItem(1)), , wfDSConnection)
+                            " AND ValueID=" & gsStr2Sql(sCombItem(1)), , wfEnumDataSources.wfDataSourceData)
                 Else
                     sDesc = gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "DimensionID=" & gsStr2Sql(sCombItem(0)) & _
-                            " AND ValueID=" & gsStr2Sql(sCombItem(1)), , wfDSConnection)
+                            " AND ValueID=" & gsStr2Sql(sCombItem(1)), , wfEnumDataSources.wfDataSourceData)
                 End If
 
             Next
@@ -397,7 +397,7 @@ Partial Public Class StockVariant
                 'Max und Min-Wert--Regelgleich.?
                 rs = grsGetDBRecordset(oClientInfo, "*", "tdProductDimensions", _
                 "DimensionID=" & lDimensionID & " AND ProductID=" & lProductID, , , _
-                wfDSConnection)
+                wfEnumDataSources.wfDataSourceData)
 
                 If Not rs.EOF Then
 
@@ -549,7 +549,7 @@ Partial Public Class StockVariant
 
                 lValueID = glGetDBValue(oClientInfo, "ValueID", "tdDimensionValues", _
                        "DimensionID=" & lDimensionID & " AND ValueDesc= " & gsStr2Sql(sValue), _
-                        0, wfDSConnection)
+                        0, wfEnumDataSources.wfDataSourceData)
 
                 ' A check-only call returns before any insert and before the expired test. The
                 ' ValueID is 0 when the value does not exist yet.
@@ -572,7 +572,7 @@ Partial Public Class StockVariant
 
             ' When a check failed, lValueID is still 0 here. The message from the failed check
             ' is kept unless this lookup reports the value as expired.
-            bExpired = gbGetDBValue(oClientInfo, "IsExpired", "tdDimensionValues", "ValueID=" & lValueID, False, wfDSConnection)
+            bExpired = gbGetDBValue(oClientInfo, "IsExpired", "tdDimensionValues", "ValueID=" & lValueID, False, wfEnumDataSources.wfDataSourceData)
 
             If bExpired Then
                 sMessage = gsTranslate(oClientInfo, "Wert ist gesperrt")

@@ -80,7 +80,7 @@ Partial Public Class StockVariant
                 ' Mandatory dimensions are collected as "dim-val_dim-val", the format
                 ' glSetVariantID expects. With the example above and only dimension 3 mandatory,
                 ' this gives "3-12".
-                If glGetDBValue(oClientInfo, "Mandetory", "tdDimensions", "DimensionID=" + oAux(0), 0, wfDBConnection) = True Then
+                If glGetDBValue(oClientInfo, "Mandetory", "tdDimensions", "DimensionID=" + oAux(0), 0, wfEnumDataSources.wfDataSourceData) = True Then
                     lCountIdents = lCountIdents + 1
                     If sVariantCombinations <> "" Then
                         sVariantCombinations = sVariantCombinations + "_" + oAux(0) + "-" + oAux(1)
@@ -153,15 +153,15 @@ Partial Public Class StockVariant
                         sVariantText = sVariantText + vbCrLf()
                     End If
                     rsB = grsGetDBRecordset(oClientInfo, "IsCharge", "tdDimensions as d inner join tdDimensionTypes as dt on d.DimensionType = dt.DimensionTypeID",
-                                                "DimensionID = " + oAux(0), "", "", wfDBConnection)
+                                                "DimensionID = " + oAux(0), "", "", wfEnumDataSources.wfDataSourceData)
                     ' A Boolean read as a number is -1 when true. Charge dimensions take their
                     ' text from tdCharges using the value ID as ChargeID.
                     If rsB.Fields("IsCharge").lValue = -1 Then
-                        sVariantDesc = sVariantDesc + gsGetDBValue(oClientInfo, "ChargeNumber", "tdCharges", "ChargeID=" + oAux(1), "", wfDBConnection)
-                        sVariantText = sVariantText + gsGetDBValue(oClientInfo, "DimensionName", "tdDimensions", "DimensionID=" + oAux(0), "", wfDBConnection) + ":" + gsGetDBValue(oClientInfo, "ChargeNumber", "tdCharges", "ChargeID=" + oAux(1), "", wfDBConnection)
+                        sVariantDesc = sVariantDesc + gsGetDBValue(oClientInfo, "ChargeNumber", "tdCharges", "ChargeID=" + oAux(1), "", wfEnumDataSources.wfDataSourceData)
+                        sVariantText = sVariantText + gsGetDBValue(oClientInfo, "DimensionName", "tdDimensions", "DimensionID=" + oAux(0), "", wfEnumDataSources.wfDataSourceData) + ":" + gsGetDBValue(oClientInfo, "ChargeNumber", "tdCharges", "ChargeID=" + oAux(1), "", wfEnumDataSources.wfDataSourceData)
                     Else
-                        sVariantDesc = sVariantDesc + gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "ValueID=" + oAux(1), "", wfDBConnection)
-                        sVariantText = sVariantText + gsGetDBValue(oClientInfo, "DimensionName", "tdDimensions", "DimensionID=" + oAux(0), "", wfDBConnection) + ":" + gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "ValueID=" + oAux(1), "", wfDBConnection)
+                        sVariantDesc = sVariantDesc + gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "ValueID=" + oAux(1), "", wfEnumDataSources.wfDataSourceData)
+                        sVariantText = sVariantText + gsGetDBValue(oClientInfo, "DimensionName", "tdDimensions", "DimensionID=" + oAux(0), "", wfEnumDataSources.wfDataSourceData) + ":" + gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "ValueID=" + oAux(1), "", wfEnumDataSources.wfDataSourceData)
                     End If
                 Next
                 ' Only the description is cut to 255 characters. VariantText keeps its full
@@ -295,14 +295,14 @@ Partial Public Class StockVariant
 
                     rsB = grsGetDBRecordsetCache(oClientInfo, "dt.IsCharge, dt.IsSerialNumber, d.Mandetory",
                                                                 "tdDimensions as d inner join tdDimensionTypes as dt on d.DimensionType = dt.DimensionTypeID",
-                                                                "DimensionID = " + CStr(DimensionID), "", "", wfDBConnection)
+                                                                "DimensionID = " + CStr(DimensionID), "", "", wfEnumDataSources.wfDataSourceData)
                     If rsB.Fields("IsCharge").lValue = -1 Then
-                        sValue = gsGetDBValue(oClientInfo, "ChargeNumber", "tdCharges", "ChargeID=" + CStr(DimensionValueID), "", wfDBConnection)
+                        sValue = gsGetDBValue(oClientInfo, "ChargeNumber", "tdCharges", "ChargeID=" + CStr(DimensionValueID), "", wfEnumDataSources.wfDataSourceData)
                     Else
-                        sValue = gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "ValueID=" + CStr(DimensionValueID), "", wfDBConnection)
+                        sValue = gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "ValueID=" + CStr(DimensionValueID), "", wfEnumDataSources.wfDataSourceData)
                     End If
                     sVariantDesc += sValue
-                    sVariantText = sVariantText + gsGetDBValueCache(oClientInfo, "DimensionName", "tdDimensions", "DimensionID=" + CStr(DimensionID), "", wfDBConnection) + ":" + sValue
+                    sVariantText = sVariantText + gsGetDBValueCache(oClientInfo, "DimensionName", "tdDimensions", "DimensionID=" + CStr(DimensionID), "", wfEnumDataSources.wfDataSourceData) + ":" + sValue
                     If rsB.Item("IsCharge").bValue Then
                         OptionalDim = True
                     End If
@@ -383,13 +383,13 @@ Partial Public Class StockVariant
                         DimensionID = glCInt(oAux(0))
                         DimensionValueID = glCInt(oAux(1))
                         rsB = grsGetDBRecordset(oClientInfo, "IsCharge", "tdDimensions as d inner join tdDimensionTypes as dt on d.DimensionType = dt.DimensionTypeID",
-                                                    "DimensionID = " + CStr(DimensionID), "", "", wfDBConnection)
+                                                    "DimensionID = " + CStr(DimensionID), "", "", wfEnumDataSources.wfDataSourceData)
                         If rsB.Fields("IsCharge").lValue = -1 Then
-                            sVariantDesc += gsGetDBValue(oClientInfo, "ChargeNumber", "tdCharges", "ChargeID=" + CStr(DimensionValueID), "", wfDBConnection)
-                            sVariantText = sVariantText + gsGetDBValue(oClientInfo, "DimensionName", "tdDimensions", "DimensionID=" + CStr(DimensionID), "", wfDBConnection) + ":" + gsGetDBValue(oClientInfo, "ChargeNumber", "tdCharges", "ChargeID=" + CStr(DimensionValueID), "", wfDBConnection)
+                            sVariantDesc += gsGetDBValue(oClientInfo, "ChargeNumber", "tdCharges", "ChargeID=" + CStr(DimensionValueID), "", wfEnumDataSources.wfDataSourceData)
+                            sVariantText = sVariantText + gsGetDBValue(oClientInfo, "DimensionName", "tdDimensions", "DimensionID=" + CStr(DimensionID), "", wfEnumDataSources.wfDataSourceData) + ":" + gsGetDBValue(oClientInfo, "ChargeNumber", "tdCharges", "ChargeID=" + CStr(DimensionValueID), "", wfEnumDataSources.wfDataSourceData)
                         Else
-                            sVariantDesc += gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "ValueID=" + CStr(DimensionValueID), "", wfDBConnection)
-                            sVariantText = sVariantText + gsGetDBValue(oClientInfo, "DimensionName", "tdDimensions", "DimensionID=" + CStr(DimensionID), "", wfDBConnection) + ":" + gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "ValueID=" + CStr(DimensionValueID), "", wfDBConnection)
+                            sVariantDesc += gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "ValueID=" + CStr(DimensionValueID), "", wfEnumDataSources.wfDataSourceData)
+                            sVariantText = sVariantText + gsGetDBValue(oClientInfo, "DimensionName", "tdDimensions", "DimensionID=" + CStr(DimensionID), "", wfEnumDataSources.wfDataSourceData) + ":" + gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "ValueID=" + CStr(DimensionValueID), "", wfEnumDataSources.wfDataSourceData)
                         End If
                     Next
 
@@ -417,8 +417,8 @@ Partial Public Class StockVariant
         Dim sResult As String = ""
         Dim lProductID As Integer
         Try
-            lProductID = glGetDBValue(oClientInfo, "ProductID", "tdProductVariants", "VariantID=" + CStr(lVariantID), 0, wfDBConnection)
-            rs = grsGetDBRecordset(oClientInfo, "d.DimensionID, d.DimensionValueID", "tdDimensionCombinations d INNER JOIN tdProductDimensions pd ON pd.DimensionID=d.DimensionID AND pd.ProductID=" + CStr(lProductID), "d.VariantID=" + CStr(lVariantID), "", "pd.OrderIndex", wfDBConnection)
+            lProductID = glGetDBValue(oClientInfo, "ProductID", "tdProductVariants", "VariantID=" + CStr(lVariantID), 0, wfEnumDataSources.wfDataSourceData)
+            rs = grsGetDBRecordset(oClientInfo, "d.DimensionID, d.DimensionValueID", "tdDimensionCombinations d INNER JOIN tdProductDimensions pd ON pd.DimensionID=d.DimensionID AND pd.ProductID=" + CStr(lProductID), "d.VariantID=" + CStr(lVariantID), "", "pd.OrderIndex", wfEnumDataSources.wfDataSourceData)
 
             While Not rs.EOF
                 If sResult <> "" Then
@@ -442,7 +442,7 @@ Partial Public Class StockVariant
         Dim rs As Recordset
         Dim sResult As String = ""
 
-        rs = grsGetDBRecordset(oClientInfo, "DimensionID", "tdProductDimensions", "ProductID=" + CStr(lProductID), "", "DimensionID", wfDBConnection)
+        rs = grsGetDBRecordset(oClientInfo, "DimensionID", "tdProductDimensions", "ProductID=" + CStr(lProductID), "", "DimensionID", wfEnumDataSources.wfDataSourceData)
 
         While Not rs.EOF
             If sResult <> "" Then

@@ -5,7 +5,7 @@ namespace dorrador.Sys.Tools
     // An assembly of its own that only the C# parts reference: Visual Basic would bind its callers'
     // unqualified glCInt(x) inside a class to these extensions on Me.
     /// <summary>
-    /// The conversion and string helpers of DataTypeFunctions, StringFunctions and DataTools in the
+    /// The conversion, string and XML helpers of DataTypeFunctions, StringFunctions, DataTools and XmlFunctions in the
     /// extension form the C# parts call them in (sValue.gsStr2Sql(), vntValue.glCInt() ...).
     /// </summary>
     public static class ToolsExtensions
@@ -19,5 +19,9 @@ namespace dorrador.Sys.Tools
         public static string Mid(this string sValue, int lStart) => StringFunctions.Mid(sValue, lStart);
         public static int Len(this string sValue) => StringFunctions.Len(sValue);
         public static string LCase(this string sValue) => StringFunctions.LCase(sValue);
+        public static int InStr(this string sValue, string sFind) => StringFunctions.InStr(-1, sValue, sFind);
+        public static string gsFormatNumber(this decimal cValue, int lDecimals = 0) => DataTypeFunctions.gsFormatNumber(cValue, lDecimals);
+        public static string gsGetXMLText(this string sXml, string sElement, string sDefault = "") => dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sXml, sElement, sDefault);
+        public static string gsGetXMLSubNodeText(this dorrador.Sys.Xml.XmlNode oXmlNode, string sElement, string sDefault = "") => dorrador.Sys.Xml.XmlFunctions.gsGetXMLSubNodeText(oXmlNode, sElement, sDefault);
     }
 }

@@ -74,6 +74,15 @@ namespace dorrador.Sys.Main
             return sText;
         }
 
+        /// <summary>
+        /// The image path for the client's language: a tsDictionary row with the path as term
+        /// names the language's image; without one the path stays as it is.
+        /// </summary>
+        public static string gsTranslateImage(ClientInfo oClientInfo, string sImage)
+        {
+            return gsTranslate(oClientInfo, sImage);
+        }
+
         public static bool gbTranslateArray(ClientInfo oClientInfo, ref string[] asTerms)
         {
             for (int i = 0; i < asTerms.Length; i++)

@@ -3,7 +3,7 @@ using dorrador.Sys.Tools;
 
 namespace dorrador.Sys.Xml
 {
-    public static class XmlFunctions
+    public class XmlFunctions
     {
 
         /// <summary>
@@ -65,7 +65,7 @@ namespace dorrador.Sys.Xml
         /// <param name="oXmlNode">Xml_Node mit der angefragten Node</param>
         /// <param name="sElement">Name der Node deren Wert zurückgegeben werden soll</param>
         /// <param name="sDefault">Default Return Wert</param>
-        public static string gsGetXMLSubNodeText(this XmlNode oXmlNode, string sElement, string sDefault = "")
+        public static string gsGetXMLSubNodeText(XmlNode oXmlNode, string sElement, string sDefault = "")
         {
             if (oXmlNode == null)
                 return sDefault;

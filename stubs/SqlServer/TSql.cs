@@ -1,7 +1,7 @@
 // Rewrites the T-SQL of the program's statements into PostgreSQL: a small tokenizer builds a tree
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
-// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, @@IDENTITY, N'...', DELETE t, INSERT t).
+// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, @@IDENTITY, N'...', DELETE t, INSERT t, db..name).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
 // becomes "name" to match.
 using System;
@@ -126,6 +126,7 @@ namespace SqlServer
                 N n = L[i], nx = i + 1 < L.Count ? L[i + 1] : null;
                 if (IsHints(n)) continue;                                                    // t (NOLOCK)
                 if ((Is(n, "WITH") && IsHints(nx)) || (Is(n, "OPTION") && nx?.K == 'g') || (Is(n, "dbo") && nx?.S == ".")) { i++; continue; }
+                if (n.S == "." && nx?.S == ".") continue;                                     // db..name -> db.name (a schema here)
                 if (Is(n, "INSERT") && !Is(nx, "INTO")) { Add(sb, n.S + " INTO"); continue; }   // INSERT t(...) -> INSERT INTO t(...)
                 if (Is(n, "TOP") && nx != null)                                              // TOP n -> LIMIT n at the end
                 {

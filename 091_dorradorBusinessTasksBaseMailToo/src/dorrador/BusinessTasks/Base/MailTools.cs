@@ -2,12 +2,12 @@ using System;
 using System.Data;
 using System.Text;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Email;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Document;
-using dorrador.Sys.XML;
+using dorrador.Sys.Xml;
 using dorrador.BusinessTasks.Base.General;
 
 namespace dorrador.BusinessTasks.Base

@@ -1,0 +1,1 @@
+<%@ Page Language="C#" Inherits="dorrador.FrontendSystem.AspSystem.ChartDataPage, dorrador.FrontendSystem.AspSystem" %>

@@ -1,0 +1,13 @@
+<%@ Application Language="C#" %>
+<script runat="server">
+// The values the pages read from Application (DialogPage, ProcessPage, Login.aspx): AppName (the
+// registry key Options/<AppName> of the settings, empty for Options itself) and DocPath from
+// Web.config's appSettings; the web root and the folder of the application from the running host.
+void Application_Start(object sender, EventArgs e)
+{
+    Application["AppName"] = System.Configuration.ConfigurationManager.AppSettings["AppName"] ?? "";
+    Application["DocPath"] = System.Configuration.ConfigurationManager.AppSettings["DocPath"] ?? "";
+    Application["WebPageRoot"] = HttpRuntime.AppDomainAppVirtualPath.TrimEnd('/');
+    Application["AppPath"] = HttpRuntime.AppDomainAppPath.TrimEnd('/', '\\');
+}
+</script>

@@ -1,0 +1,1 @@
+<%@ Page Language="C#" Inherits="dorrador.FrontendSystem.AspMobileControls.PhoneListViewDataPage, dorrador.FrontendSystem.AspMobileControls" %>
