@@ -793,3 +793,48 @@ INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, VariantPrices, Divis
 INSERT INTO tdProductStockInfo (ProductID, VariantID, DivisionNr, ValuationPrice) VALUES
   (9551, 0, 0, 10), (9551, 0, 1, 11), (9551, 5, 0, 99),
   (9552, 0, 0, 20), (9552, 7, 0, 21);
+
+-- ---------------------------------------------------------------------------------------------
+-- 147 BusinessTasks.Sales.Prices: the customer's currency, net/gross and tax data, a product's
+-- sales units, tax keys and currencies, customer prices with quantity breaks
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CurrencyUnit varchar(10);
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS PriceType smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS TaxEUCountry varchar(10) NOT NULL DEFAULT '';
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0;
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS SalesUnit varchar(50);
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS SalesPriceUnit varchar(50);
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdTaxKeys (TaxKey integer PRIMARY KEY);
+ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS TaxGroup integer NOT NULL DEFAULT 0;
+ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS TaxEUCountry varchar(10) NOT NULL DEFAULT '';
+ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS ValidFrom timestamp NOT NULL DEFAULT '2000-01-01';
+ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS TaxRate numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS TaxCalculation integer NOT NULL DEFAULT 0;
+ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS TaxKeyDesc varchar(100);
+CREATE TABLE IF NOT EXISTS tdCurrencies (CurrUnit varchar(10) PRIMARY KEY);
+ALTER TABLE tdCurrencies ADD COLUMN IF NOT EXISTS CurrDecimals integer NOT NULL DEFAULT 2;
+ALTER TABLE tdCurrencies ADD COLUMN IF NOT EXISTS CashRounding numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE tdProductCustomers (
+  CustomerID    integer,
+  ProductID     integer,
+  PriceDecimals integer NOT NULL DEFAULT -1,
+  CurrUnit      varchar(10),
+  CustomerUnit  varchar(50),
+  PRIMARY KEY (CustomerID, ProductID)
+);
+CREATE TABLE tdProductCustomerPrices (
+  PriceID    serial PRIMARY KEY,
+  CustomerID integer,
+  ProductID  integer,
+  VariantID  integer NOT NULL DEFAULT 0,
+  Quantity   numeric(19,4) NOT NULL DEFAULT 0,
+  Price      numeric(19,4) NOT NULL DEFAULT 0
+);
+INSERT INTO tdCurrencies (CurrUnit, CurrDecimals) VALUES ('EUR', 2) ON CONFLICT (CurrUnit) DO NOTHING;
+INSERT INTO tdTaxMatrix (TaxProduct, TaxBusinessPartner, SalesTax, TaxGroup, TaxGroupThreshold) VALUES (1, 1, -1, 1, 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdTaxKeys (TaxKey, TaxGroup, TaxRate, TaxKeyDesc) VALUES (1, 1, 19, 'USt 19%') ON CONFLICT (TaxKey) DO NOTHING;
+INSERT INTO tdCustomers (CustomerID, CurrencyUnit, PriceType, Taxation) VALUES (9470, 'EUR', 0, 1);
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, SalesUnit, Taxation) VALUES (9471, 'P-9471', 'Stk', 'Stk', 1);
+INSERT INTO tdProductCustomers (CustomerID, ProductID, PriceDecimals, CurrUnit) VALUES (9470, 9471, 2, 'EUR');
+INSERT INTO tdProductCustomerPrices (CustomerID, ProductID, Quantity, Price) VALUES (9470, 9471, 1, 10), (9470, 9471, 10, 8.5);

@@ -3,6 +3,5 @@
 <html>
 <head><wf:wfPageHeader runat="server" /></head>
 <body id="ctlBody" runat="server">
-<wf:wfListView id="lstMain" runat="server" sDataPage="ListViewData.aspx" />
 </body>
 </html>

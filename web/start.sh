@@ -7,6 +7,6 @@ export MONO_IOMAP=all
 dotnet build Enterprise.sln
 dotnet build web/host/host.csproj   # also copies host.exe into web/bin
 shopt -s nullglob
-for f in */src/bin/Debug/*.dll stubs/*/bin/Debug/*.dll; do cp -f "$f" web/bin/; done
+for f in [0-9]*/*/bin/Debug/*.dll stubs/*/bin/Debug/*.dll; do cp -f "$f" web/bin/; done
 if [ -x db/setup.sh ]; then db/setup.sh; fi
 cd web && exec mono bin/host.exe --port "${1:-8080}"

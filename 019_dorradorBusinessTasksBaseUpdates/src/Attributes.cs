@@ -2,6 +2,13 @@ namespace dorrador.BusinessTasks.Base.Updates.Attributes
 {
     public class Attributes : dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.IBaseUpdate
     {
+        public bool gbBaseUpdate(dorrador.Sys.Data.ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate)
+        {
+            dorrador.Sys.Xml.XmlDocument xdNew = new dorrador.Sys.Xml.XmlDocument();
+            xdNew.loadXML(oUpdate.sXmlNewValues);
+            return mbCheckListValues(oClientInfo, xdNew.documentElement);
+        }
+
         /// <summary>
         /// Validates list values only for attribute type 5. Returns true when the attribute is
         /// another type, or when the list is empty, and false after adding one translated error to

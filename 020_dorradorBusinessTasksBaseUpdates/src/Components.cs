@@ -4,7 +4,6 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Xml;
 using System;
 using dorrador.Sys.Main;
-using dorrador.Sys.Data.Text;
 namespace dorrador.BusinessTasks.Base.Updates.Components
 {
     /// <summary>

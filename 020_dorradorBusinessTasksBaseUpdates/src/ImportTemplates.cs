@@ -1,7 +1,6 @@
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
-using dorrador.Sys.Data.Text;
 using dorrador.Sys.Tools;
 using System;
 namespace dorrador.BusinessTasks.Base.Updates.Components

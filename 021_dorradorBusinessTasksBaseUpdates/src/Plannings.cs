@@ -1,9 +1,8 @@
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
 using dorrador.BusinessTasks.Resources;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.TabFunctions;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 

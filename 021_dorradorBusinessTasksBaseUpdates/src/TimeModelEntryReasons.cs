@@ -1,7 +1,6 @@
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
-using dorrador.Sys.TabFunctions;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 

@@ -5,6 +5,8 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
+using Extensions = dorrador.Sys.Data.Extensions;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.Updates.Users
 {
@@ -53,7 +55,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
                 Som = false;
             // Only the first six characters are compared after lower-casing, so "WFData2" and
             // "wfdata" both match.
-            if (StringFunctions.LCase(StringFunctions.Left(oClientInfo.oClientProperties.sCurrentDatabase, 6)) == "wfdata")
+            if (StringFunctions.LCase(StringFunctions.Left(oClientInfo.oClientProperties.get_sCurrentDatabase(), 6)) == "wfdata")
                 Som = true;
             
             // Ermitteln ob Benutzer in mehreren Datenbanken aktiv ist
@@ -117,7 +119,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
                         // At least one other active user must stay linked to the current database;
                         // the edited user is left out of the count, since it is about to become
                         // inactive.
-                        if (!DataMethods.gbDBExists(oClientInfo, "UserInitials", "tsUsers u INNER JOIN tsUserDatabases ud ON u.UserInitials=ud.UserID", "ud.UserID<>" + DataTools.gsStr2Sql(sRecordID) + " AND u.InActive=0  AND ud.DatabaseName=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase)))
+                        if (!DataMethods.gbDBExists(oClientInfo, "UserInitials", "tsUsers u INNER JOIN tsUserDatabases ud ON u.UserInitials=ud.UserID", "ud.UserID<>" + DataTools.gsStr2Sql(sRecordID) + " AND u.InActive=0  AND ud.DatabaseName=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.get_sCurrentDatabase())))
                         {
                             oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Mindestens ein Benutzer für diese Datenbank muss aktiv bleiben."));
                             return false;
@@ -221,7 +223,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
                     else
                         return false;
                     // Benutzer anlegen
-                    sUpdate = "INSERT INTO tsUserDatabases(UserID, DatabaseName) " + " VALUES(" + sInitials.gs2Sql() + ", " + oClientInfo.oClientProperties.sCurrentDatabase.gs2Sql() + ");";
+                    sUpdate = "INSERT INTO tsUserDatabases(UserID, DatabaseName) " + " VALUES(" + sInitials.gs2Sql() + ", " + oClientInfo.oClientProperties.get_sCurrentDatabase().gs2Sql() + ");";
                     if (DataMethods2.glDBExecute(oClientInfo, sUpdate, PublicEnums.wfEnumDataSources.wfDataSourceData) != 1)
                         return false;
                     // ... auch übers wfDorrador anlegen

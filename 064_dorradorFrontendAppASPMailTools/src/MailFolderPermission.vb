@@ -10,7 +10,7 @@ Public Class MailFolderPermission
             lMailFolderID = mlGetMailFolderID(oClientInfo, lMailID)
         End If
 
-        If gbCheckItemPermission(oClientInfo, 9800, glCInt(lMailFolderID), wfEnumPermissions.wfReadPermission, oClientInfo.oClientProperties.sCurrentUser, 0, True, True) = False Then
+        If gbCheckItemPermission(oClientInfo, 9800, glCInt(lMailFolderID), wfEnumPermissions.wfPermissionReadOnly, oClientInfo.oClientProperties.sCurrentUser, 0, True, True) = False Then
             Return gsTranslate(oClientInfo, "Sie haben keine ausreichenden Berechtigungen.")
         Else
             Return "OK"
@@ -23,7 +23,7 @@ Public Class MailFolderPermission
             lMailFolderID = mlGetMailFolderID(oClientInfo, lMailID)
         End If
 
-        If gbCheckItemPermission(oClientInfo, 9800, glCInt(lMailFolderID), wfEnumPermissions.wfReadPermission, oClientInfo.oClientProperties.sCurrentUser, 0, True, False) = False Then
+        If gbCheckItemPermission(oClientInfo, 9800, glCInt(lMailFolderID), wfEnumPermissions.wfPermissionReadOnly, oClientInfo.oClientProperties.sCurrentUser, 0, True, False) = False Then
             Return gsTranslate(oClientInfo, "Sie haben keine ausreichenden Berechtigungen.")
         Else
             Return "OK"
@@ -32,7 +32,7 @@ Public Class MailFolderPermission
 
     Private Shared Function mlGetMailFolderID(ByVal oClientInfo As ClientInfo, ByVal lMailID As Integer) As Integer
         If lMailID <> 0 Then
-            Return glGetDBValue(oClientInfo, "FolderID", "tdMailInfos", "MailID=" & lMailID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
+            Return glGetDBValue(oClientInfo, "FolderID", "tdMailInfos", "MailID=" & lMailID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Else
             Return 0
         End If

@@ -143,21 +143,24 @@ namespace dorrador.FrontendSystem.AspControls
 
     /// <summary>
     /// A dialog's list view: the grid whose rows the list view's data page (a ListViewDataPage)
-    /// serves page by page. The dialog's path is kept as the list view's LVPagePath, which the data
-    /// page reads back.
+    /// serves page by page. Its columns are set on oListView by the page's load handlers. The
+    /// dialog's path is kept as the list view's LVPagePath, which the data page reads back.
     /// </summary>
     public class wfListView : wfBaseControl
     {
         public string sDataPage { get; set; }
-        public string sUserData { get; set; }
+        public wfAspTools.AspListView oListView;
+
+        public override void InitControl(ClientInfo oClientInfo, HttpRequest oRequest)
+        {
+            base.InitControl(oClientInfo, oRequest);
+            oListView = new wfAspTools.AspListView(oClientInfo, ID);
+        }
 
         protected override void Render(HtmlTextWriter oWriter)
         {
-            var oListView = new wfAspTools.AspListView(oClientInfo, ID);
             oListView.sListViewDataPage = sDataPage;
-            oListView.sUserData = sUserData;
-            oListView.lPage = 1;
-            oListView.set_sProperty("LVPagePath", oRequest.Path);
+            oListView["LVPagePath"] = oRequest.Path;
             oWriter.Write(oListView.sGetHTML());
             DisposeControl();
         }

@@ -66,7 +66,7 @@ namespace dorrador.FrontendSystem.AspSystem
             else if (oListView.lPage < 1)
                 oListView.lPage = 1;
 
-            oListView.sPagePath = oListView.get_sProperty("LVPagePath");
+            oListView.sPagePath = oListView["LVPagePath"];
             oListView.sOrderCol = StringFunctions.gsXSSFilter(Request.QueryString["OrderCol"]);
             // The order column comes from the query string and is used only if gbCheckSQL accepts
             // it, otherwise sorting is dropped.
@@ -299,23 +299,23 @@ namespace dorrador.FrontendSystem.AspSystem
             XmlNode oFilters = oXmlData.selectSingleNode("//ListView/Filter");
             if (oFilters != null)
             {
-                XmlNodes oFilterValues = oFilters.childNodes();
+                XmlNodeList oFilterValues = oFilters.childNodes();
                 foreach (Sys.Xml.XmlNode oFilter in oFilterValues)
                 {
-                    // For example, "2:abc;--1" gives compare type 2, text "abc" and StartsWith,
-                    // and the text without a suffix means Contains.
+                    // For example, "2:abc;--1" gives compare type 2, text "abc" and a select
+                    // filter, ";--2" a multi select, and the text without a suffix a compare.
                     sFilterValue = Sys.Tools.StringFunctions.Mid(oFilter.text, 3);
                     lFilterType = (wfEnumCompareTypes)Sys.Tools.DataTypeFunctions.glCInt(Sys.Tools.StringFunctions.Mid(oFilter.text, 1, 1));
-                    lFilterMethod = wfEnumFilterMethods.Contains;
+                    lFilterMethod = wfEnumFilterMethods.wfFilterMethodCompare;
                     if (Sys.Tools.StringFunctions.Right(sFilterValue, 4) == ";--1")
                     {
                         sFilterValue = Sys.Tools.StringFunctions.Left(sFilterValue, Sys.Tools.StringFunctions.Len(sFilterValue) - 4);
-                        lFilterMethod = wfEnumFilterMethods.StartsWith;
+                        lFilterMethod = wfEnumFilterMethods.wfFilterMethodSelect;
                     }
                     else if (Sys.Tools.StringFunctions.Right(sFilterValue, 4) == ";--2")
                     {
                         sFilterValue = Sys.Tools.StringFunctions.Left(sFilterValue, Sys.Tools.StringFunctions.Len(sFilterValue) - 4);
-                        lFilterMethod = wfEnumFilterMethods.EndsWith;
+                        lFilterMethod = wfEnumFilterMethods.wfFilterMethodMultiSelect;
                     }
 
                     oListView.oFilters.oAddFilter(oFilter.nodeName, sFilterValue, lFilterType, lFilterMethod);
@@ -336,16 +336,16 @@ namespace dorrador.FrontendSystem.AspSystem
 
             sFilterValue = Sys.Tools.StringFunctions.Mid(sFilterCmd, 3);
             lFilterType = (wfEnumCompareTypes)Sys.Tools.DataTypeFunctions.glCInt(Sys.Tools.StringFunctions.Mid(sFilterCmd, 1, 1));
-            lFilterMethod = wfEnumFilterMethods.Contains;
+            lFilterMethod = wfEnumFilterMethods.wfFilterMethodCompare;
             if (Sys.Tools.StringFunctions.Right(sFilterValue, 4) == ";--1")
             {
                 sFilterValue = Sys.Tools.StringFunctions.Left(sFilterValue, Sys.Tools.StringFunctions.Len(sFilterValue) - 4);
-                lFilterMethod = wfEnumFilterMethods.StartsWith;
+                lFilterMethod = wfEnumFilterMethods.wfFilterMethodSelect;
             }
             else if (Sys.Tools.StringFunctions.Right(sFilterValue, 4) == ";--2")
             {
                 sFilterValue = Sys.Tools.StringFunctions.Left(sFilterValue, Sys.Tools.StringFunctions.Len(sFilterValue) - 4);
-                lFilterMethod = wfEnumFilterMethods.EndsWith;
+                lFilterMethod = wfEnumFilterMethods.wfFilterMethodMultiSelect;
             }
 
 
@@ -374,7 +374,7 @@ namespace dorrador.FrontendSystem.AspSystem
             {
                 try
                 {
-                    oListView.oRows.get_oRow(vSelection[i]).bSelected = true;
+                    oListView.oRows[vSelection[i]].bSelected = true;
                 }
                 catch
                 { }

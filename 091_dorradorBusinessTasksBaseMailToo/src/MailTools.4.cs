@@ -438,7 +438,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 					else if (colAddressCC.Count() > 0)
 						oAddressTo = (dorrador.Sys.Email.EMailAddress)colAddressCC[0];
 					else if (colAddressBCC.Count() > 0)
-						oAddressTo = (dorrador.Sys.Email.EMailAddress)colAddressBCC.get_Item(0);
+						oAddressTo = (dorrador.Sys.Email.EMailAddress)colAddressBCC[0];
 				}
 
 				if (oAddressTo == null)

@@ -5,6 +5,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Workflow;
 using dorrador.Sys.Xml;
+using Extensions = dorrador.Sys.Data.Extensions;
 
 // ------------------------------------------------------------
 // Klasse : CompetitorsMain

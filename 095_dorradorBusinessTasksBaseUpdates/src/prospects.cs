@@ -8,6 +8,7 @@ using dorrador.Sys.Xml;
 using dorrador.Sys.Workflow;
 
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 
 

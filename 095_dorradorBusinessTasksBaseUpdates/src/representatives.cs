@@ -7,6 +7,7 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 
 

@@ -3,11 +3,9 @@ using System;
 using dorrador.Sys.Data;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Main;
-using dorrador.Sys.Installer;
 using dorrador.Sys.Workflow;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
-using dorrador.Sys.Transaction;
 
 namespace dorrador.BusinessTasks.OpenItems.Accounting
 {

@@ -4,6 +4,7 @@ using dorrador.BusinessTasks.Base.ProductUnits;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Sales.Prices
    {
@@ -184,7 +185,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             if (lDecimals == -1)
                cPrice = Currencies.gcCurrRound(oClientInfo, cPrice, sCurrUnit);
             else
-               cPrice = DataTypeFunctions.gcRound(cPrice, lDecimals);
+               cPrice = DataTypeFunctions.gcRound(cPrice, (short)lDecimals);
             }
 
          return cPrice;
@@ -950,7 +951,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                }
 
             // Nullpreis? Dann nur dieser aus dem Kundenpreis
-            if (Sys.Main.GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "CustomerProductNullPrices", 0))
+            if (Sys.Main.GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "CustomerProductNullPrices", false))
                {
                if (Sys.Data.DataMethods.gbDBExists(oClientInfo, "ProductID", "tdProductCustomerPrices", "CustomerID=" + lCustomerID.ToString() + " AND ProductID=" + lProductID.ToString()))
                   return 0;
@@ -2224,7 +2225,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          if (lDecimals == -1)
             cReturnPrice = Sys.Main.Currencies.gcCurrRound(oClientInfo, cReturnPrice, sTargetCurrUnit);
          else if (lDecimals < 99)
-            cReturnPrice = DataTypeFunctions.gcRound(cReturnPrice, lDecimals);
+            cReturnPrice = DataTypeFunctions.gcRound(cReturnPrice, (short)lDecimals);
 
          // Preis wieder von Basiseinheit umgrechnen auf Mengeneinheit
          if (bPriceConversionAfterConversion)

@@ -21,11 +21,11 @@ namespace dorrador.BusinessTasks.Sales.Prices
 				return cPrice;
 
 			decimal cNewPrice = cPrice / cTrunc;
-			decimal cPrice0 = Sys.Tools.DataTypeFunctions.gcRound(cNewPrice, 0, Sys.Tools.DataTypeFunctions.wfEnumRoundMode.Down);
+			decimal cPrice0 = Sys.Tools.DataTypeFunctions.gcRound(cNewPrice, 0, Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundModeDown);
 			// Rounds up when the fraction of a step reaches RoundUpBegin expressed in steps.
 			// Example: price 23.40, Truncation 5, RoundUpBegin 2.50: 4.68 steps, 0.68 >= 0.5, so 5
 			// steps.
-			var roundMode = Sys.Tools.BasicFunctions.IIf((cNewPrice - cPrice0) >= (cRound / cTrunc), Sys.Tools.DataTypeFunctions.wfEnumRoundMode.Up, Sys.Tools.DataTypeFunctions.wfEnumRoundMode.Down);
+			var roundMode = Sys.Tools.BasicFunctions.IIf((cNewPrice - cPrice0) >= (cRound / cTrunc), (int)Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundModeUp, (int)Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundModeDown);
 			cNewPrice = Sys.Tools.DataTypeFunctions.gcRound(cNewPrice, 0, (Sys.Tools.DataTypeFunctions.wfEnumRoundMode)roundMode);
 			// Scale back to money and subtract the correction, e.g. 5 * 5 - 0.01 = 24.99.
 			cPrice = cNewPrice * cTrunc - cCorr;
@@ -44,9 +44,9 @@ namespace dorrador.BusinessTasks.Sales.Prices
 			// above every RangeTo gets no band and is returned unchanged.
 			var rs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT TOP 1 * FROM tdThresholdRoundings WHERE (RangeTo > " + Sys.Tools.DataTypeFunctions.Str(cPrice) + ") AND ThresholdID = " + lThresholdID + " ORDER BY RangeTo");
 			if ((rs == null) || (rs.EOF)) return false;
-			cCorr = rs.Fields["Correction"].cValue;
-			cTrunc = rs.Fields["Truncation"].cValue;
-			cRound = rs.Fields["RoundUpBegin"].cValue;
+			cCorr = rs.get_Fields("Correction").cValue;
+			cTrunc = rs.get_Fields("Truncation").cValue;
+			cRound = rs.get_Fields("RoundUpBegin").cValue;
 
 			rs = null;
 

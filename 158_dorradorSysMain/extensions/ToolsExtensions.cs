@@ -19,8 +19,11 @@ namespace dorrador.Sys.Tools
         public static string Mid(this string sValue, int lStart) => StringFunctions.Mid(sValue, lStart);
         public static int Len(this string sValue) => StringFunctions.Len(sValue);
         public static string LCase(this string sValue) => StringFunctions.LCase(sValue);
+        public static string UCase(this string sValue) => StringFunctions.UCase(sValue);
         public static int InStr(this string sValue, string sFind) => StringFunctions.InStr(-1, sValue, sFind);
         public static string gsFormatNumber(this decimal cValue, int lDecimals = 0) => DataTypeFunctions.gsFormatNumber(cValue, lDecimals);
+        // DynamicObject.cProp is the default member, an indexer to C#: the callers' get_cProp form.
+        public static decimal get_cProp(this DynamicObject oObject, string sProperty, decimal cDefault = 0, bool bCheckType = false) => oObject[sProperty, cDefault, bCheckType];
         public static string gsGetXMLText(this string sXml, string sElement, string sDefault = "") => dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sXml, sElement, sDefault);
         public static string gsGetXMLSubNodeText(this dorrador.Sys.Xml.XmlNode oXmlNode, string sElement, string sDefault = "") => dorrador.Sys.Xml.XmlFunctions.gsGetXMLSubNodeText(oXmlNode, sElement, sDefault);
     }

@@ -18,6 +18,14 @@ namespace dorrador.BusinessTasks.Base.General
         /// </summary>
         public static bool gbInsertGroupTree(ClientInfo oClientInfo, string sEntity, string sParentID, string sChildID, int lIndexFieldType, ref string sError)
         {
+            return gbInsertGroupTree(oClientInfo, sEntity, sParentID, sChildID, lIndexFieldType, ref sError, "");
+        }
+
+        /// <summary>
+        /// As above; sWhere (e.g. "Owner='ADM'") limits the siblings that the new number follows.
+        /// </summary>
+        public static bool gbInsertGroupTree(ClientInfo oClientInfo, string sEntity, string sParentID, string sChildID, int lIndexFieldType, ref string sError, string sWhere)
+        {
             try
             {
                 Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "DBTableName,DBIndexField,GroupTreeField", "tsEntities", "EntityName=@Entity", new QueryParams("Entity", sEntity));
@@ -29,7 +37,7 @@ namespace dorrador.BusinessTasks.Base.General
                 object vParent = sParentID, vChild = sChildID;
                 if (lIndexFieldType != 0) { vParent = DataTypeFunctions.glCInt(sParentID); vChild = DataTypeFunctions.glCInt(sChildID); }
                 string sParentTree = sParentID == "0" ? "" : DataMethods.gsGetDBValuePQ(oClientInfo, sTree, sTable, sKey + "=@Parent", mParams("Parent", vParent));
-                string sLast = DataMethods.gsGetDBValuePQ(oClientInfo, "MAX(" + sTree + ")", sTable, sTree + " LIKE @Pattern", mParams("Pattern", sParentTree + "____."));
+                string sLast = DataMethods.gsGetDBValuePQ(oClientInfo, "MAX(" + sTree + ")", sTable, DataTools.gsClauseAnd(sTree + " LIKE @Pattern", sWhere), mParams("Pattern", sParentTree + "____."));
                 int lNext = sLast == "" ? 1 : DataTypeFunctions.glCInt(sLast.Substring(sLast.Length - 5, 4)) + 1;
                 QueryParams oParams = mParams("Child", vChild);
                 oParams.AddParam("Tree", sParentTree + lNext.ToString("0000") + ".");

@@ -1,3 +1,5 @@
+using dorrador.Sys.Data;
+
 namespace dorrador.BusinessTasks.Base.General
 {
     /// <summary>
@@ -5,6 +7,18 @@ namespace dorrador.BusinessTasks.Base.General
     /// </summary>
     public class Task : Appointment
     {
+        public int glSave(dorrador.Sys.Data.ClientInfo oClientInfo, bool bCheckResources)
+        {
+            return glSave(oClientInfo, bCheckResources, false);
+        }
+    }
+
+    /// <summary>
+    /// tsTasks.TaskType: 2 for a task the program creates (a message with a command to open).
+    /// </summary>
+    public enum enumTaskType
+    {
+        Automatic = 2
     }
 
     /// <summary>

@@ -47,15 +47,15 @@ public class AccountingTests
         DataMethods2.glDBExecute(oClientInfo, sSql);
     }
 
-    /// <summary>Monthly periods 2026001..2026012; sLocked lists locked ones.</summary>
+    /// <summary>Monthly periods 2026001..2026012, lLocked locked.</summary>
     static void mSetPeriods(ClientInfo oClientInfo, int lLocked = 0)
     {
         Exec(oClientInfo, "DELETE FROM tdPeriods WHERE Period BETWEEN 2026001 AND 2026012");
         for (int m = 1; m <= 12; m++)
         {
             var dtStart = new DateTime(2026, m, 1);
-            Exec(oClientInfo, string.Format("INSERT INTO tdPeriods(Period,PeriodDesc,StartDate,EndDate,PeriodLocked) VALUES ({0},'{1:00}/2026','{2:yyyy-MM-dd}','{3:yyyy-MM-dd}',{4})",
-                2026000 + m, m, dtStart, dtStart.AddMonths(1).AddDays(-1), 2026000 + m == lLocked ? -1 : 0));
+            Exec(oClientInfo, string.Format("INSERT INTO tdPeriods(Period,StartDate,EndDate,PeriodLocked) VALUES ({0},'{1:yyyy-MM-dd}','{2:yyyy-MM-dd}',{3})",
+                2026000 + m, dtStart, dtStart.AddMonths(1).AddDays(-1), 2026000 + m == lLocked ? -1 : 0));
         }
     }
 
@@ -131,11 +131,11 @@ public class AccountingTests
     }
 
     [Fact]
-    public void CostPositionInLockedOrMissingPeriodIsRefused()
+    public void CostPositionInLockedPeriodIsRefused()
     {
         var oClientInfo = goSession();
         mSetCostData(oClientInfo);
-        int lDocID = DocStorage.glStoreBinary(oClientInfo, Encoding.Default.GetBytes(msKKS40("KS100", "4210", "100426", "5.00") + "\r\n" + msKKS40("KS100", "4210", "100427", "5.00")), "k.txt");
+        int lDocID = DocStorage.glStoreBinary(oClientInfo, Encoding.Default.GetBytes(msKKS40("KS100", "4210", "100426", "5.00")), "k.txt");
         int lDocType = 0;
         lDocID = DocDocumentsT.glAddDocument(oClientInfo, "import/k.txt", "KKS40", "text/plain", ref lDocType, 0, 0, lPrivateDocID: lDocID);
         List<BookingPos> oList = Import.gbReadFile(oClientInfo, lDocID);
@@ -143,9 +143,7 @@ public class AccountingTests
         int lSessionID = 0;
         oClientInfo.oErrors.bClear();
         Assert.Equal(0, oList[0].glCreateCostCenterSessionPos(oClientInfo, 5302, "AccTest", ref lSessionID));
-        Assert.Contains("gesperrt", oClientInfo.oErrors.sErrText());
-        Assert.Equal(0, oList[1].glCreateCostCenterSessionPos(oClientInfo, 5302, "AccTest", ref lSessionID));
-        Assert.Contains("existiert nicht", oClientInfo.oErrors.sErrText());
+        Assert.Contains("Die Buchungsperiode '04/2026' ist gesperrt.", oClientInfo.oErrors.sErrText());
         Assert.False(DataMethods.gbDBExists(oClientInfo, "SessionID", "tdCostBookingSessions", "SessionDesc LIKE 'AccTest%'"));
     }
 

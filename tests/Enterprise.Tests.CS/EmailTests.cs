@@ -73,11 +73,10 @@ public class EmailTests
             Assert.True(oReceived.Wait(10000));
             string sMail = oReceived.Result;
             Assert.Contains("From: shop@example.org", sMail);
-            Assert.Contains("<customer@example.org>", sMail);
+            Assert.Contains("To: \"Customer\" <customer@example.org>", sMail);
             Assert.Contains("Subject: Your order", sMail);
             Assert.Contains("text/html", sMail);
             Assert.Contains("Priority: urgent", sMail);
-            Assert.Equal("", sMail);
         }
         finally
         {

@@ -42,14 +42,14 @@ Public Class ProductUnitsTests
     <Fact>
     Public Sub UnitGridSaveUpdatesInsertsAndDeletesUnits()
         Dim oClientInfo = goSession()
-        Dim oParams As New QueryParams("ProductID", 9201)
+        Dim oParams As New QueryParams("ProductID", 9211)
         DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdProductUnits WHERE ProductID=@ProductID AND Unit IN ('Sack','Kiste')", oParams)
 
-        Assert.True(UpdateUnits.gbUpdate(oClientInfo, 9201, goGrid(gsRows("Karton;12;0", "Pack;4;1", "Kiste;6;0"), gsRows("Karton;12;0", "Pack;4;1", "Sack;25;2"))))
-        Assert.True(UpdateUnits.gbUpdate(oClientInfo, 9201, goGrid(gsRows("Karton;12;0", "Pack;4;1", "Sack;25;2"), gsRows("Karton;12;0", "Pack;4;1"))))
-        Assert.False(DataMethods.gbDBExists(oClientInfo, "Unit", "tdProductUnits", "ProductID=9201 AND Unit='Sack'", PublicEnums.wfEnumDataSources.wfDataSourceData))
+        Assert.True(UpdateUnits.gbUpdate(oClientInfo, 9211, goGrid(gsRows("Karton;12;0", "Pack;4;1", "Kiste;6;0"), gsRows("Karton;12;0", "Pack;4;1", "Sack;25;2"))))
+        Assert.True(UpdateUnits.gbUpdate(oClientInfo, 9211, goGrid(gsRows("Karton;12;0", "Pack;4;1", "Sack;25;2"), gsRows("Karton;12;0", "Pack;4;1"))))
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "Unit", "tdProductUnits", "ProductID=9211 AND Unit='Sack'", PublicEnums.wfEnumDataSources.wfDataSourceData))
 
-        Assert.True(UpdateUnits.gbUpdate(oClientInfo, 9201, goGrid(gsRows("Karton;12;0", "Pack;4;1"), gsRows("Karton;12;0", "Pack;4;1", "Sack;25;2"))))
+        Assert.True(UpdateUnits.gbUpdate(oClientInfo, 9211, goGrid(gsRows("Karton;12;0", "Pack;4;1"), gsRows("Karton;12;0", "Pack;4;1", "Sack;25;2"))))
         Assert.Equal(25D, DataMethods.gcGetDBValuePQ(oClientInfo, "UnitConversion", "tdProductUnits", "ProductID=@ProductID AND Unit='Sack'", oParams))
         Assert.Equal(2, DataMethods.glGetDBValuePQ(oClientInfo, "UnitDecimals", "tdProductUnits", "ProductID=@ProductID AND Unit='Sack'", oParams))
     End Sub
@@ -57,16 +57,16 @@ Public Class ProductUnitsTests
     <Fact>
     Public Sub UnitOfABillOfMaterialIsNotDeleted()
         Dim oClientInfo = goSession()
-        Assert.False(UpdateUnits.gbUpdate(oClientInfo, 9202, goGrid(gsRows("Karton;10;0", "Palette;500;0"), gsRows("Karton;10;0"))))
-        Assert.True(DataMethods.gbDBExists(oClientInfo, "Unit", "tdProductUnits", "ProductID=9202 AND Unit='Palette'", PublicEnums.wfEnumDataSources.wfDataSourceData))
-        Assert.True(oClientInfo.oErrors.Count > 0)
+        Assert.False(UpdateUnits.gbUpdate(oClientInfo, 9212, goGrid(gsRows("Karton;10;0", "Palette;500;0"), gsRows("Karton;10;0"))))
+        Assert.True(DataMethods.gbDBExists(oClientInfo, "Unit", "tdProductUnits", "ProductID=9212 AND Unit='Palette'", PublicEnums.wfEnumDataSources.wfDataSourceData))
+        Assert.Contains("Palette", oClientInfo.oErrors.sErrText())
     End Sub
 
     <Fact>
     Public Sub NewUnitWithoutConversionFactorIsRefused()
         Dim oClientInfo = goSession()
-        Assert.False(UpdateUnits.gbUpdate(oClientInfo, 9202, goGrid(gsRows("Karton;10;0", "Palette;500;0"), gsRows("Karton;10;0", "Palette;500;0", "Dose;0;0"))))
-        Assert.False(DataMethods.gbDBExists(oClientInfo, "Unit", "tdProductUnits", "ProductID=9202 AND Unit='Dose'", PublicEnums.wfEnumDataSources.wfDataSourceData))
+        Assert.False(UpdateUnits.gbUpdate(oClientInfo, 9212, goGrid(gsRows("Karton;10;0", "Palette;500;0"), gsRows("Karton;10;0", "Palette;500;0", "Dose;0;0"))))
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "Unit", "tdProductUnits", "ProductID=9212 AND Unit='Dose'", PublicEnums.wfEnumDataSources.wfDataSourceData))
     End Sub
 
     <Fact>
@@ -75,15 +75,15 @@ Public Class ProductUnitsTests
         Dim cResult As Decimal
         Dim cFactor As Decimal
         Dim bMultiply As Boolean
-        Assert.True(ProductUnit.gbConvertToBaseUnit(oClientInfo, 2D, "Karton", 9201, cResult))
+        Assert.True(ProductUnit.gbConvertToBaseUnit(oClientInfo, 2D, "Karton", 9211, cResult))
         Assert.Equal(24D, cResult)
-        Assert.True(ProductUnit.gbConvertUnitToUnit(oClientInfo, 2D, "Karton", 9201, cResult, "", "Pack"))
+        Assert.True(ProductUnit.gbConvertUnitToUnit(oClientInfo, 2D, "Karton", 9211, cResult, "", "Pack"))
         Assert.Equal(6D, cResult)
-        Assert.True(ProductUnit.gbGetUnitConversion(oClientInfo, 9201, cFactor, bMultiply, "Stk", "Pack"))
+        Assert.True(ProductUnit.gbGetUnitConversion(oClientInfo, 9211, cFactor, bMultiply, "Stk", "Pack"))
         Assert.Equal(4D, cFactor)
         Assert.False(bMultiply)
-        Assert.Equal("1,5", ProductUnit.gsFormatUnit(oClientInfo, 9201, "Pack", 1.5D).Replace(".", ","))
-        Assert.False(ProductUnit.gbConvertToTargetUnit(oClientInfo, 10D, "Fass", 9201, cResult))
+        Assert.Equal("1,5", ProductUnit.gsFormatUnit(oClientInfo, 9211, "Pack", 1.5D).Replace(".", ","))
+        Assert.False(ProductUnit.gbConvertToTargetUnit(oClientInfo, 10D, "Fass", 9211, cResult))
         Assert.Equal(0D, cResult)
     End Sub
 
@@ -91,8 +91,8 @@ Public Class ProductUnitsTests
     Public Sub WeightsConvertToKgByTheirUnitRow()
         Dim oClientInfo = goSession()
         Assert.Equal(0.5D, WeightUnits.gcConvertToKg(oClientInfo, 500D, "G"))
-        Assert.Equal(400D, WeightUnits.gcConvertToKg(oClientInfo, 4D, "zt"))
-        Assert.Equal(4D, WeightUnits.gcConvertKgToUnit(oClientInfo, 400D, "zt"))
+        Assert.Equal(200D, WeightUnits.gcConvertToKg(oClientInfo, 4D, "zt"))
+        Assert.Equal(4D, WeightUnits.gcConvertKgToUnit(oClientInfo, 200D, "zt"))
         Assert.Equal(0D, WeightUnits.gcConvertToKg(oClientInfo, 4D, "unknown"))
     End Sub
 

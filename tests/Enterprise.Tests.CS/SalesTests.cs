@@ -1,0 +1,36 @@
+using System.Data;
+using dorrador.BusinessTasks.Sales.Prices;
+using dorrador.Sys.Data;
+using dorrador.Sys.DataConnection;
+using Xunit;
+
+// Sales (issue 11): 147 prices, 046 commissions, 045 coupons, 144 orders, 153 reservations,
+// through their own calls against the PostgreSQL stand-in (rows in db/schema.sql).
+public class SalesTests
+{
+    const string ClientID = "wf00000000-0000-0000-0000-000000000001";
+
+    static ClientInfo goSession()
+    {
+        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
+        {
+            cnn.Open();
+            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
+            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
+            oParam.Value = ClientID;
+            cmd.Parameters.Add(oParam);
+            cmd.ExecuteNonQuery();
+        }
+        return ClientLogin.goGetClientInfo(ClientID, "");
+    }
+
+    [Fact]
+    public void CustomerPriceFollowsQuantityBreaks()
+    {
+        var oClientInfo = goSession();
+        Assert.Equal(10m, SalesPrices.gcGetProductPrice(oClientInfo, 9470, 9471, 5));
+        Assert.Equal(8.5m, SalesPrices.gcGetProductPrice(oClientInfo, 9470, 9471, 12));
+        // Without a customer record there is no price.
+        Assert.Equal(0m, SalesPrices.gcGetProductPrice(oClientInfo, 9479, 9471, 5));
+    }
+}
