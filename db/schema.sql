@@ -838,3 +838,23 @@ INSERT INTO tdCustomers (CustomerID, CurrencyUnit, PriceType, Taxation) VALUES (
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, SalesUnit, Taxation) VALUES (9471, 'P-9471', 'Stk', 'Stk', 1);
 INSERT INTO tdProductCustomers (CustomerID, ProductID, PriceDecimals, CurrUnit) VALUES (9470, 9471, 2, 'EUR');
 INSERT INTO tdProductCustomerPrices (CustomerID, ProductID, Quantity, Price) VALUES (9470, 9471, 1, 10), (9470, 9471, 10, 8.5);
+
+-- ---------------------------------------------------------------------------------------------
+-- 091 BusinessTasks.Base.MailTools, 064 FrontendApp.ASPMailTools: mail folders (entity 9800)
+-- and their properties, the mails' folder, spam lists, per-user mail settings; the mail
+-- client's handlers and server processes joined by their rows
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdMailFolders (MailFolderID integer PRIMARY KEY);
+ALTER TABLE tdMailFolders ADD COLUMN IF NOT EXISTS MailFolderName varchar(255), ADD COLUMN IF NOT EXISTS MailFolderType varchar(50),
+  ADD COLUMN IF NOT EXISTS ParentFolderID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Owner varchar(50),
+  ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS LastTimerTick timestamp;
+CREATE TABLE IF NOT EXISTS tdMailFolderProperties (MailFolderID integer, PropertyName varchar(100), PropertyValue varchar(4000),
+  PRIMARY KEY (MailFolderID, PropertyName));
+ALTER TABLE tdMailInfos ADD COLUMN IF NOT EXISTS FolderID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdSpamFilter (Owner varchar(50), MailAddress varchar(255), Spam smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSpamSubjectList (Owner varchar(50), Subject varchar(255));
+CREATE TABLE IF NOT EXISTS tdMailDefaultProperties (UserID varchar(50), PropertyName varchar(100), PropertyValue varchar(4000),
+  PRIMARY KEY (UserID, PropertyName));
+ALTER TABLE tsDatabases ADD COLUMN IF NOT EXISTS LastTimerTick timestamp;
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType) VALUES
+  ('IncomeFolders', 9800, 'tdMailFolders', 'MailFolderID', 1) ON CONFLICT DO NOTHING;
