@@ -858,3 +858,24 @@ CREATE TABLE IF NOT EXISTS tdMailDefaultProperties (UserID varchar(50), Property
 ALTER TABLE tsDatabases ADD COLUMN IF NOT EXISTS LastTimerTick timestamp;
 INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType) VALUES
   ('IncomeFolders', 9800, 'tdMailFolders', 'MailFolderID', 1) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 075 FrontendSystem.AspSystem, 001 FrontendSystem.AspMobileControls (the web front end): the
+-- session's security cookie that the pages check (077 ToolFunctions), the dialog call log, info
+-- views with their per-user settings, the mobile dashboard's views, the values of the charts
+-- that ChartDataPage saves
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tsClients ADD COLUMN IF NOT EXISTS ClientCookie varchar(255), ADD COLUMN IF NOT EXISTS CMSUsed integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsLogDialogCalls (LogID integer PRIMARY KEY, LogDate timestamp, DatabaseName varchar(255),
+  UserName varchar(255), DialogURL varchar(255), AddParams varchar(255));
+CREATE TABLE IF NOT EXISTS tsInfoViews (InfoViewName varchar(100) PRIMARY KEY, InfoViewCaption varchar(255),
+  InfoViewDesc varchar(255), Component varchar(255), BusinessTask varchar(255), Params text, ConfigDesc varchar(255),
+  Edition varchar(255));
+CREATE TABLE IF NOT EXISTS tsUserInfoViews (InfoViewName varchar(100) PRIMARY KEY, InfoViewCaption varchar(255),
+  InfoViewDesc varchar(255), Component varchar(255), BusinessTask varchar(255), Params text, ConfigDesc varchar(255),
+  Edition varchar(255));
+CREATE TABLE IF NOT EXISTS tsInfoViewSettings (InfoViewName varchar(255), UserName varchar(50), SettingName varchar(100),
+  SettingValue text, PRIMARY KEY (InfoViewName, UserName, SettingName));
+CREATE TABLE IF NOT EXISTS tsPhoneInfoViews (InfoViewName varchar(100) PRIMARY KEY, Description varchar(255),
+  TaskPermission varchar(255), TaskPermissionDescription varchar(255), PosID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tsAspChartValues (ChartID integer PRIMARY KEY, ChartValues text);

@@ -1,1 +1,1 @@
-<%@ Page Language="C#" Inherits="dorrador.FrontendSystem.AspSystem.ChartDataPage, dorrador.FrontendSystem.AspSystem" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="dorrador.FrontendSystem.AspSystem.ChartDataPage, dorrador.FrontendSystem.AspSystem" %>

@@ -19,7 +19,7 @@ Imports System.Web
 ''' </summary>
 Public Class MenuPage
 
-    Inherits wfICMSContentTypes.ICMSContentTypeClass
+    Implements wfICMSContentTypes.ICMSContentTypeClass
 
     '##ModelId=3AB650020004
     Private moLinkInt As LinkPage
@@ -40,7 +40,7 @@ Public Class MenuPage
     Private mcolCacheGroupID As New Collection
     Private mcolCacheSiteGroupData As New Collection
     '##ModelId=3AB650030063
-    Public Function gsGetContent(ByVal oInfo As Object, ByVal lContentID As Integer) As String
+    Public Function gsGetContent(ByVal oInfo As Object, ByVal lContentID As Integer) As String Implements wfICMSContentTypes.ICMSContentTypeClass.gsGetContent
         '********************************************************************************
         '*   Function:   gsGetContent()
         '*   Purpose:    Menue usw. 

@@ -1004,7 +1004,7 @@ Public Class ShoppingCart
                                     sStmt &= oField.Name & "=" & gsDate2Sql(Members.dtProp(oField.Name, Nothing))
                                 Case wfEnumDataTypes.wfDataTypeLong
                                     sStmt &= oField.Name & "=" & Members.lProp(oField.Name, 0)
-                                Case wfEnumDataTypes.wfDataTypeDecimal
+                                Case wfEnumDataTypes.wfDataTypeNumber
                                     sStmt &= oField.Name & "=" & Str(Members.cProp(oField.Name, 0))
                                 Case wfEnumDataTypes.wfDataTypeString
                                     sStmt &= oField.Name & "=" & gsStr2Sql(Members.sProp(oField.Name, ""))
@@ -1043,7 +1043,7 @@ Public Class ShoppingCart
                                         sStmt &= oField.Name & "=" & gsDate2Sql(oPos.Members.dtProp(oField.Name, Nothing))
                                     Case wfEnumDataTypes.wfDataTypeLong
                                         sStmt &= oField.Name & "=" & oPos.Members.lProp(oField.Name, 0)
-                                    Case wfEnumDataTypes.wfDataTypeDecimal
+                                    Case wfEnumDataTypes.wfDataTypeNumber
                                         sStmt &= oField.Name & "=" & Str(oPos.Members.cProp(oField.Name, 0))
                                     Case wfEnumDataTypes.wfDataTypeString
                                         sStmt &= oField.Name & "=" & gsStr2Sql(oPos.Members.sProp(oField.Name, ""))

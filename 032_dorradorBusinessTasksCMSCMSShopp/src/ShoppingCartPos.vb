@@ -12,7 +12,7 @@ Public Class ShoppingCartPos
         Members = New DynamicObject
 
         For Each oChildNode In oNode.childNodes
-            Members.set_Prop(oChildNode.nodeName, oChildNode.text)
+            Members.Prop(oChildNode.nodeName) = oChildNode.text
         Next
 
         ' Always returns True.
@@ -34,7 +34,7 @@ Public Class ShoppingCartPos
 
             For Each oChildNode In oXMLShoppingCartPos.documentElement.childNodes
                 ' Child elements named Position are not loaded as members.
-                If oChildNode.nodeName <> "Position" Then Members.set_Prop(oChildNode.nodeName, oChildNode.text)
+                If oChildNode.nodeName <> "Position" Then Members.Prop(oChildNode.nodeName) = oChildNode.text
             Next
         End If
 
@@ -42,7 +42,7 @@ Public Class ShoppingCartPos
         ' applied last.
         For Each oField In rsShoppingCartPos.Fields
             If oField.Name <> "CompletePosInfo" Then _
-                Me.Members.set_Prop(oField.Name, oField.sValue)
+                Me.Members.Prop(oField.Name) = oField.sValue
         Next
 
         Return True
@@ -70,14 +70,14 @@ Public Class ShoppingCartPos
         Dim cDiscount As Decimal
         Dim sCustomerCurrency As String
 
-        cQuantity = Members.get_cProp("Quantity", 0)
-        lProductID = Members.get_lProp("ProductID", 0)
-        lVariantID = Members.get_lProp("VariantID", 0)
-        sUnit = Members.get_sProp("Unit", "")
+        cQuantity = Members.cProp("Quantity", 0)
+        lProductID = Members.lProp("ProductID", 0)
+        lVariantID = Members.lProp("VariantID", 0)
+        sUnit = Members.sProp("Unit", "")
 
         ' A stored Price is used as it stands, with no discount applied to it.
         If Members.bPropExists("Price") Then
-            cPrice = Members.get_cProp("Price", 0)
+            cPrice = Members.cProp("Price", 0)
         Else
             cPrice = Sales.Prices.PriceCache.gcGetProductPrice(oClientinfo, lCustomerID, lProductID, cQuantity, sUnit, lVariantID)
             cDiscount = Sales.Prices.PriceCache.gcGetProductDiscount(oClientinfo, lCustomerID, lProductID, cQuantity, sUnit, lVariantID)
@@ -90,7 +90,7 @@ Public Class ShoppingCartPos
         ' quantity is rounded in the customer's currency, so a missing Quantity (default 0)
         ' gives 0.
         If Not bSinglePrice Then
-            sCustomerCurrency = gsGetDBValue(oClientinfo, "CurrencyUnit", "tdCustomers", "CustomerID=" & lCustomerID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+            sCustomerCurrency = gsGetDBValue(oClientinfo, "CurrencyUnit", "tdCustomers", "CustomerID=" & lCustomerID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             cPrice = Currencies.gcCurrRoundCash(oClientinfo, cPrice * cQuantity, sCustomerCurrency)
         End If
 

@@ -1,7 +1,8 @@
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
+using Extensions = dorrador.Sys.Data.Extensions;
 
 namespace dorrador.BusinessTasks.Base.Updates.BaseData
 {

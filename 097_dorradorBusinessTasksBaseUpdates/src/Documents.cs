@@ -1,11 +1,12 @@
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Document;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using System;
 using System.Web;
+using Extensions = dorrador.Sys.Data.Extensions;
 
 namespace dorrador.BusinessTasks.Base.Updates.BaseData
 {

@@ -3,6 +3,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
+using Extensions = dorrador.Sys.Data.Extensions;
 
 namespace dorrador.BusinessTasks.Base.Updates.BaseData
 {

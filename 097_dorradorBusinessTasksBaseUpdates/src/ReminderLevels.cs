@@ -4,6 +4,8 @@ using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
+using dorrador.Sys.Xml;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.Updates.BaseData
 {

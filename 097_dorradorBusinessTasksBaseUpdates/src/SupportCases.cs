@@ -5,7 +5,6 @@ using System;
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
-using dorrador.BusinessTasks.CRM.Main;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 

@@ -3,12 +3,9 @@ using System;
 using dorrador.Sys.Data;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Com;
 using dorrador.Sys.Main;
-using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdateHelper;
 
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
-using dorrador.Sys.Common;
 
 namespace dorrador.BusinessTasks.Base.Updates.BaseData
 {

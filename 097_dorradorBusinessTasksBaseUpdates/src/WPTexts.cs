@@ -1,6 +1,5 @@
 using System;
 
-using dorrador.Sys.Common;
 using dorrador.Sys.Data;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;

@@ -9,6 +9,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.BusinessTasks.Base.Updates.General;
 using dorrador.BusinessTasks.Stock.StockLock;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 #endregion
 

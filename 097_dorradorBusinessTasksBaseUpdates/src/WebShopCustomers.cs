@@ -7,6 +7,7 @@ using dorrador.Sys.Xml;
 using dorrador.Sys.Main;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 #endregion
 

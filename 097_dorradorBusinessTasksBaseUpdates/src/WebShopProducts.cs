@@ -1,15 +1,14 @@
 using System;
 
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
-using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdateHelper;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 
 using dorrador.BusinessTasks.Base.Updates.General;
 using dorrador.Sys.Main;
-using dorrador.Sys.Common;
 using dorrador.BusinessTasks.Base.General;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.Updates.BaseData
 {
@@ -148,7 +147,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                 DataMethods2.glDBDelete(oClientInfo, "tdWebShopProducts", "WebShopID=" + DataTypeFunctions.glCInt(sWebShopID).ToString() + " AND ProductID=" + lRecordID.ToString());
                 // The delete runs even if the product never had a shop row. Its result is not
                 // checked.
-                ChangeLogMethods.glWriteChangeLogDelete(oClientInfo, "WebShopProducts", lRecordID.ToString());
+                ChangeLogMethods.glWriteChangeLogDelete(oClientInfo, "WebShopProducts", lRecordID.ToString(), "", "");
             }
 
             // The German description is always deleted and then inserted again. An empty text

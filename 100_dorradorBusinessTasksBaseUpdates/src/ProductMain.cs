@@ -10,6 +10,8 @@ using dorrador.BusinessTasks.Base.Updates;
 using dorrador.BusinessTasks.Stock.StockVariants;
 using dorrador.BusinessTasks.Stock.StockLock;
 using dorrador.Sys.Permissions;
+using Extensions = dorrador.Sys.Data.Extensions;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.Updates.Products
 {

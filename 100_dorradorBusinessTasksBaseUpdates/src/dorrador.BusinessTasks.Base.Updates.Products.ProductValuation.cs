@@ -3,7 +3,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
 using dorrador.BusinessTasks.Base.Updates.General;
 using dorrador.BusinessTasks.Stock.StockLock;

@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
 

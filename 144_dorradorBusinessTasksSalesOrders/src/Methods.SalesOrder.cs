@@ -2,10 +2,7 @@ using System.Collections.Generic;
 using System.Linq;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
-using dorrador.BusinessProcesses.Sales.Visibility;
-using dorrador.BusinessTasks.Sales.Documents;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Main.Forms;
 using dorrador.BusinessTasks.Sales.Orders;
 
 namespace dorrador.BusinessTasks.Sales.Orders

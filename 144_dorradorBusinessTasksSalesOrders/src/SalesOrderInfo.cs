@@ -8,7 +8,6 @@ namespace dorrador.BusinessTasks.Sales.Orders
 	using dorrador.Sys.Tools;
 	using dorrador.Sys.Xml;
 
-	using OpenItems.TransferAccounting;
 
 	/// <summary>
 	/// Read-only and completeness checks for sales documents; all methods are static and keep no

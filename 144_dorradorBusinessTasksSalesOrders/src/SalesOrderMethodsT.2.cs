@@ -2,10 +2,7 @@ using System;
 using System.Collections.Generic;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
-using dorrador.Sys.XMLData;
 using dorrador.Sys.Main;
-using dorrador.Sys.Settings;
-using dorrador.Sys.Errors;
 using dorrador.Sys.Permissions;
 using dorrador.BusinessTasks.Base;
 

@@ -4,8 +4,6 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Base.General;
-using dorrador.BusinessTasks.Sales.Base;
-using dorrador.BusinessTasks.Sales.PositionCombination;
 using dorrador.BusinessTasks.Stock.StockVariants;
 
 namespace dorrador.BusinessTasks.Sales.Orders

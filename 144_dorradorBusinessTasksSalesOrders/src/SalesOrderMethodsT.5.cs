@@ -5,22 +5,14 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
 using dorrador.Sys.Permissions;
-using dorrador.Sys.MethodExecution;
 using dorrador.BusinessTasks.Sales.Prices;
-using dorrador.BusinessTasks.Crm.Marketing;
-using dorrador.BusinessTasks.Base.Tax;
 using dorrador.BusinessTasks.Stock.StockMain;
 using dorrador.BusinessTasks.Stock.StockReservation;
 using dorrador.BusinessTasks.Stock.StockMovement;
-using dorrador.BusinessTasks.Transfer.Accounting;
 using dorrador.BusinessTasks.Sales.Orders;
 using dorrador.BusinessTasks.Base.ProductUnits;
-using dorrador.BusinessTasks.OpenItemAccounting.Base;
-using dorrador.BusinessTasks.OpenItemAccounting.Reconciliation;
 using dorrador.BusinessTasks.Base.General;
-using dorrador.BusinessTasks.Sales.WorkingTimeReports;
 using MF = dorrador.Sys.Main.Dictionary;
-using dorrador.BusinessTasks.Sales.Item;
 
 namespace dorrador.BusinessTasks.Sales.Orders
 {

@@ -3,8 +3,6 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 using dorrador.Sys.Permissions;
-using dorrador.BusinessTasks.OpenItemAccounting.CustomerAccounting;
-using dorrador.BusinessTasks.TransferAccounting;
 using dorrador.BusinessTasks.Stock.StockMovement;
 using dorrador.BusinessTasks.Stock.StockReservation;
 using dorrador.BusinessTasks.CRM.Marketing;

@@ -7,7 +7,6 @@ using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 
 using dorrador.Sys.Workflow;
-using dorrador.BusinessTasks.Sales.Stat;
 
 namespace dorrador.BusinessTasks.Sales.Orders
 {

@@ -8,13 +8,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Document;
 using dorrador.Sys.Xml; 
 
-using dorrador.BusinessTasks.Accounting.Payment;
-using dorrador.BusinessTasks.Accounting.DataElements;
 using dorrador.BusinessTasks.Sales.Prices;
-using dorrador.BusinessTasks.Sales.Contacts;
-using dorrador.BusinessTasks.CRM.DataElements;
-using dorrador.BusinessTasks.Sys.Workflow;
-using dorrador.BusinessTasks.Stock.Products;
 
 
 namespace dorrador.BusinessTasks.Sales.Orders

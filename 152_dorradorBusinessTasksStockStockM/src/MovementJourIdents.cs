@@ -1,7 +1,6 @@
 using dorrador.Sys.Data;
 using dorrador.BusinessTasks.Stock.StockValuation;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Errors;
 
 namespace dorrador.BusinessTasks.Stock.StockMovement
 {

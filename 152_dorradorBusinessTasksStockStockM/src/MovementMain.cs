@@ -2,10 +2,9 @@ using System;
 using System.Collections.Generic;
 using dorrador.BusinessTasks.Stock.Valuation.wfIStockValuation;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Workspace;
 
 namespace dorrador.BusinessTasks.Stock.StockMovement {
     internal class MovementMain {

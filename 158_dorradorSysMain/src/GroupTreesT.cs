@@ -51,6 +51,31 @@ namespace dorrador.BusinessTasks.Base.General
             }
         }
 
+        /// <summary>
+        /// Takes the group sChildID out of the hierarchy (its path column becomes empty); sWhere
+        /// (e.g. "Owner='ADM'") limits the rows. False with sError on failure.
+        /// </summary>
+        public static bool gbDeleteGroupTree(ClientInfo oClientInfo, string sEntity, string sChildID, ref string sError, string sWhere)
+        {
+            try
+            {
+                Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "DBTableName,DBIndexField,GroupTreeField", "tsEntities", "EntityName=@Entity", new QueryParams("Entity", sEntity));
+                if (rs.EOF) { sError = "Unknown entity " + sEntity; return false; }
+                string sTable = rs["DBTableName"].sValue, sKey = rs["DBIndexField"].sValue, sTree = rs["GroupTreeField"].sValue;
+                rs.Close();
+                if (sTree == "") sTree = sEntity.Substring(0, sEntity.Length - 1) + "Tree";
+                object vChild = sChildID;
+                if (DataTypeFunctions.IsNumeric(sChildID)) vChild = DataTypeFunctions.glCInt(sChildID);
+                DataMethods2.glDBUpdatePQ(oClientInfo, sTable, sTree + "=NULL", DataTools.gsClauseAnd(sKey + "=@Child", sWhere), mParams("Child", vChild));
+                return true;
+            }
+            catch (Exception ex)
+            {
+                sError = ex.Message;
+                return false;
+            }
+        }
+
         private static QueryParams mParams(string sName, object vValue)
         {
             QueryParams oParams = new QueryParams();

@@ -33,4 +33,15 @@ public class SalesTests
         // Without a customer record there is no price.
         Assert.Equal(0m, SalesPrices.gcGetProductPrice(oClientInfo, 9479, 9471, 5));
     }
+
+    [Fact]
+    public void NetCustomerPriceIsAskedForGross()
+    {
+        var oClientInfo = goSession();
+        int lDecimals = 0;
+        // The customer price is net; asked for gross with tax key 1 (19 %), the tax is added and
+        // the row's two decimals kept.
+        Assert.Equal(11.9m, SalesPrices.gcGetProductPrice(oClientInfo, 9470, 9471, 5, "EUR", true, System.DateTime.Today, 1, ref lDecimals));
+        Assert.Equal(2, lDecimals);
+    }
 }

@@ -1,1 +1,1 @@
-<%@ Page Language="C#" Inherits="dorrador.FrontendSystem.AspMobileControls.PhoneListViewDataPage, dorrador.FrontendSystem.AspMobileControls" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="dorrador.FrontendSystem.AspMobileControls.PhoneListViewDataPage, dorrador.FrontendSystem.AspMobileControls" %>
