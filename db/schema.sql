@@ -879,3 +879,150 @@ CREATE TABLE IF NOT EXISTS tsInfoViewSettings (InfoViewName varchar(255), UserNa
 CREATE TABLE IF NOT EXISTS tsPhoneInfoViews (InfoViewName varchar(100) PRIMARY KEY, Description varchar(255),
   TaskPermission varchar(255), TaskPermissionDescription varchar(255), PosID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tsAspChartValues (ChartID integer PRIMARY KEY, ChartValues text);
+
+-- ---------------------------------------------------------------------------------------------
+-- 019, 020, 021, 022, 094, 095, 097, 099, 100, 101 BusinessTasks.Base.Updates.*: the save
+-- plug-ins of base-data dialogs (tsBaseEditUpdates of 098) and the tables they write
+-- ---------------------------------------------------------------------------------------------
+-- 019 Attributes: the attribute dialog checks the list values before the save.
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('Attributes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Attributes', 'dorrador.BusinessTasks.Base.Updates.Attributes.Attributes');
+-- 020 ImportTemplates: component import templates, their fields and field mappings.
+CREATE TABLE IF NOT EXISTS tdImportTemplates (TemplateID integer PRIMARY KEY, TemplateName varchar(100), TemplateType integer NOT NULL DEFAULT 0,
+  CreationDate timestamp, CreationUser varchar(50), ChangeDate timestamp, ChangeUser varchar(50));
+CREATE TABLE IF NOT EXISTS tdImportTemplateFields (TemplatePosID integer PRIMARY KEY, TemplateID integer, FieldName varchar(100), OrderIndex integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdImportComponentFieldTransformation (TemplateID integer, Field varchar(100), Source varchar(255), Destination varchar(255));
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('ComponentImportTemplates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Components', 'dorrador.BusinessTasks.Base.Updates.Components.ImportTemplates');
+-- 021 TimeModelEntryReasons: a changed availability of a reason goes to the time-model entries.
+CREATE TABLE IF NOT EXISTS tdTimeModelEntries (EntryID integer PRIMARY KEY, ReasonID integer, Available integer NOT NULL DEFAULT 0);
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('TimeModelEntryReasons', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Resources', 'dorrador.BusinessTasks.Base.Updates.Resources.TimeModelEntryReasons');
+-- 022 UserBasics, UserEditions: the user dialog (page 0 the user, page 1 his editions).
+ALTER TABLE tsUsers ADD COLUMN IF NOT EXISTS UserNewsletter smallint NOT NULL DEFAULT 0;
+ALTER TABLE tsUsers ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsUserDatabases (UserID varchar(50), DatabaseName varchar(100), PRIMARY KEY (UserID, DatabaseName));
+CREATE TABLE IF NOT EXISTS tsDatabaseUsers (UserInitials varchar(50) PRIMARY KEY, UserName varchar(255), UserType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tsUserEditions (UserName varchar(50), UserType integer NOT NULL DEFAULT 0, Edition varchar(255), PRIMARY KEY (UserName, UserType));
+INSERT INTO tsUserDatabases (UserID, DatabaseName) VALUES ('ADM', 'enterprise') ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('Users', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Users', 'dorrador.BusinessTasks.Base.Updates.Users.UserBasics'),
+  ('Users', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Users', 'dorrador.BusinessTasks.Base.Updates.Users.UserEditions');
+-- 094 CostCenterAllocations: a copied allocation takes the lines of its source.
+CREATE TABLE IF NOT EXISTS tdCostCenterAllocationPos (PosID integer PRIMARY KEY, AllocationID integer, CostID integer, PosValue numeric(19,4));
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('CostCenterAllocations', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.CostCenterAllocations');
+-- 097 Countries: one web-shop default country.
+CREATE TABLE IF NOT EXISTS tdCountries (CountryID varchar(10) PRIMARY KEY);
+ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS Webshopdefault smallint NOT NULL DEFAULT 0;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('Countries', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Countries');
+-- 101 SalesAlternativePosTypes: one default alternative position type.
+CREATE TABLE IF NOT EXISTS tdSalesOrderPosAlternativeTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(100), DefaultType smallint NOT NULL DEFAULT 0);
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('SalesAlternativePosTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.SalesAlternativePosTypes');
+
+-- ---------------------------------------------------------------------------------------------
+-- 077 FrontendSystem.AspTools, 078 FrontendApp.AspUserCombo: the list views' saved settings,
+-- data combos and the user combos named by class, the workplace pages of users and groups, the
+-- users' tasks that the main menu counts; a group of the employee that a workplace page is
+-- given to, and the users of the database that the user combo lists
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tsListViewSettings (SettingID integer PRIMARY KEY, ListViewName varchar(255), UserName varchar(50),
+  SettingDesc varchar(255), SettingChanged smallint NOT NULL DEFAULT 0, IsCurrent smallint NOT NULL DEFAULT 0, OrderCol varchar(255),
+  OrderType integer NOT NULL DEFAULT 0, SaveOrder smallint NOT NULL DEFAULT 0, SaveFilter smallint NOT NULL DEFAULT 0, FilterXml text,
+  PageSize integer NOT NULL DEFAULT 0, PrintTextAdd varchar(255));
+CREATE TABLE IF NOT EXISTS tsListViewSettingCols (SettingID integer, ColumnName varchar(255), ShowCol smallint NOT NULL DEFAULT 0,
+  ColWidth varchar(20), ColPos integer NOT NULL DEFAULT 0, ColumnDesc varchar(50), UserColumnDesc varchar(255), Tooltip varchar(255),
+  ForceClip smallint NOT NULL DEFAULT 0, PRIMARY KEY (SettingID, ColumnName));
+CREATE TABLE IF NOT EXISTS tsListViewDefaultSettings (ListViewName varchar(255), UserName varchar(50), DefaultSettingID integer,
+  PRIMARY KEY (ListViewName, UserName));
+CREATE TABLE IF NOT EXISTS tsDataCombo (DataComboName varchar(100) PRIMARY KEY, SourceQuery text, DataSource integer NOT NULL DEFAULT 2,
+  SortType integer NOT NULL DEFAULT 0, TranslateDesc integer NOT NULL DEFAULT 0, PermissionEntity varchar(100),
+  InActiveField varchar(100), UseSysEvent smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tsUserCombo (UserComboName varchar(100) PRIMARY KEY, BusinessComponent varchar(255), BusinessTaskFullName varchar(255));
+CREATE TABLE IF NOT EXISTS tdWorkplacePages (PageName varchar(100) PRIMARY KEY, PageDesc varchar(255), CMSGroupID integer NOT NULL DEFAULT 0,
+  Changeable smallint NOT NULL DEFAULT 0, PageIndex integer NOT NULL DEFAULT 0, Edition varchar(255), PageType integer NOT NULL DEFAULT 0,
+  IsOptional smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWorkplacePageUsers (UserName varchar(50), PageName varchar(100), CMSSiteID integer NOT NULL DEFAULT 0,
+  ShowType integer NOT NULL DEFAULT 0, ChangeType integer NOT NULL DEFAULT 0, PRIMARY KEY (UserName, PageName));
+CREATE TABLE IF NOT EXISTS tdWorkplacePageUserGroups (GroupName varchar(50), PageName varchar(100), ShowType integer NOT NULL DEFAULT 0,
+  ChangeType integer NOT NULL DEFAULT 0, PRIMARY KEY (GroupName, PageName));
+CREATE TABLE IF NOT EXISTS tdWorkplaceUserSettings (UserName varchar(50), PageName varchar(100), PageIndex integer NOT NULL DEFAULT 0,
+  ShowPage smallint NOT NULL DEFAULT -1, PRIMARY KEY (UserName, PageName));
+CREATE TABLE IF NOT EXISTS tsTasks (TaskID integer PRIMARY KEY);
+ALTER TABLE tsTasks ADD COLUMN IF NOT EXISTS UserName varchar(50), ADD COLUMN IF NOT EXISTS TaskDone smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsTaskReads (ReadID integer PRIMARY KEY, TaskID integer, UserName varchar(50), ReadState integer NOT NULL DEFAULT 0);
+ALTER TABLE tsUserGroups ADD COLUMN IF NOT EXISTS UserGroupDesc varchar(255), ADD COLUMN IF NOT EXISTS ListViewSettingUser varchar(50);
+INSERT INTO tsUserGroups (UserGroupInitials, UserGroupName, UserGroupDesc) VALUES ('WPG', 'Workplace', 'Workplace') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserGroupMembers (UserGroup, MemberName, MemberType) VALUES ('WPG', 'EMP', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tsDatabaseUsers (UserInitials, UserName) VALUES ('ADM', 'Administrator'), ('EMP', 'Employee') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataCombo (DataComboName, SourceQuery) VALUES
+  ('AspToolsUsers', 'SELECT UserInitials, UserName FROM tsUsers WHERE UserInitials IN (''ADM'',''EMP'') ORDER BY UserName') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserCombo (UserComboName, BusinessComponent, BusinessTaskFullName) VALUES
+  ('UserAndGroups', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.UserAndGroups')
+  ON CONFLICT DO NOTHING;
+-- 091: the mail store (dorrador.Sys.Email.EMail in 158): a mail's header row and its bodies and
+-- attachments; folder types with the provider that fills them; mail rules; mailing lists
+ALTER TABLE tdMailInfos ADD COLUMN IF NOT EXISTS Owner varchar(50), ADD COLUMN IF NOT EXISTS MailFrom varchar(1000),
+  ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ContactID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ReplyTo varchar(1000), ADD COLUMN IF NOT EXISTS NotifyAddress varchar(1000), ADD COLUMN IF NOT EXISTS MailTo text,
+  ADD COLUMN IF NOT EXISTS MailCC text, ADD COLUMN IF NOT EXISTS MailBCC text, ADD COLUMN IF NOT EXISTS Subject varchar(1000),
+  ADD COLUMN IF NOT EXISTS MailDate timestamp, ADD COLUMN IF NOT EXISTS ReceivedDate timestamp, ADD COLUMN IF NOT EXISTS Priority integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS MailPermission integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MessageID varchar(1000),
+  ADD COLUMN IF NOT EXISTS MailType varchar(100), ADD COLUMN IF NOT EXISTS MailTypeParam varchar(1000), ADD COLUMN IF NOT EXISTS AnswerMailID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DocumentIDs varchar(1000), ADD COLUMN IF NOT EXISTS ContentType varchar(100), ADD COLUMN IF NOT EXISTS IsDraft smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdMailContents ADD COLUMN IF NOT EXISTS MailID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ContentType varchar(100),
+  ADD COLUMN IF NOT EXISTS ContentTypeName varchar(255), ADD COLUMN IF NOT EXISTS ContentDisposition varchar(50),
+  ADD COLUMN IF NOT EXISTS ContentDispositionFileName varchar(255), ADD COLUMN IF NOT EXISTS ContentBody text, ADD COLUMN IF NOT EXISTS ContentBinary text,
+  ADD COLUMN IF NOT EXISTS DocID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsMailFolderTypes (MailFolderTypeName varchar(50) PRIMARY KEY, BusinessTask varchar(255), BusinessTaskFullName varchar(255),
+  Income smallint NOT NULL DEFAULT 0, Outgoing smallint NOT NULL DEFAULT 0, Deleted smallint NOT NULL DEFAULT 0, Draft smallint NOT NULL DEFAULT 0,
+  Spam smallint NOT NULL DEFAULT 0);
+INSERT INTO tsMailFolderTypes (MailFolderTypeName, BusinessTask, BusinessTaskFullName, Income, Outgoing, Deleted, Draft, Spam) VALUES
+  ('mfIncome', NULL, NULL, -1, 0, 0, 0, 0), ('mfOutgoing', NULL, NULL, 0, -1, 0, 0, 0), ('mfDeleted', NULL, NULL, 0, 0, -1, 0, 0),
+  ('mfDraft', NULL, NULL, 0, 0, 0, -1, 0), ('mfSpam', NULL, NULL, 0, 0, 0, 0, -1),
+  ('mfPOP3', 'dorrador.BusinessTasks.Base.MailProvider.Pop3', 'dorrador.BusinessTasks.Base.MailProvider.Pop3.PopClient', -1, 0, 0, 0, 0),
+  ('mfIMAP', 'dorrador.BusinessTasks.Base.MailProvider.Imap', 'dorrador.BusinessTasks.Base.MailProvider.Imap.ImapClient', 0, 0, 0, 0, 0),
+  ('mfEWS', 'dorrador.BusinessTasks.Base.MailProvider.Ews', 'dorrador.BusinessTasks.Base.MailProvider.Ews.EwsClient', 0, 0, 0, 0, 0)
+ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdMailingListAddresses (MailingListID integer, EMail varchar(255));
+CREATE TABLE IF NOT EXISTS tdMailTemplateAddresses (MailTemplateID integer, AddressType integer NOT NULL DEFAULT 1, EMail varchar(255));
+CREATE TABLE IF NOT EXISTS tdMailRules (MailRuleID integer PRIMARY KEY, FolderID integer NOT NULL DEFAULT 0, OnSave smallint NOT NULL DEFAULT 0,
+  OnMove smallint NOT NULL DEFAULT 0, OnRead smallint NOT NULL DEFAULT 0, OnDelete smallint NOT NULL DEFAULT 0, AllConditions smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdMailRuleConditions (MailRuleID integer, MailConditionName varchar(100), UseCondition smallint NOT NULL DEFAULT -1);
+CREATE TABLE IF NOT EXISTS tdMailRuleConditionProperties (MailRuleID integer, MailConditionName varchar(100), ConditionName varchar(100), ConditionProp varchar(1000));
+CREATE TABLE IF NOT EXISTS tdMailRuleActions (MailRuleID integer, MailActionName varchar(100), UseAction smallint NOT NULL DEFAULT -1);
+CREATE TABLE IF NOT EXISTS tdMailRuleActionProperties (MailRuleID integer, MailActionName varchar(100), ActionName varchar(100), ActionProp varchar(1000));
+CREATE TABLE IF NOT EXISTS tsMailRuleConditions (MailRuleConditionName varchar(100) PRIMARY KEY, BusinessTask varchar(255), BusinessTaskFullName varchar(255));
+CREATE TABLE IF NOT EXISTS tsMailRuleActions (MailRuleActionName varchar(100) PRIMARY KEY, BusinessTask varchar(255), BusinessTaskFullName varchar(255));
+INSERT INTO tsMailRuleConditions VALUES
+  ('AddressFrom', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RuleConditionDefault'),
+  ('Always', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RuleConditionDefault'),
+  ('Received', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RuleConditionDefault'),
+  ('Subject', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RuleConditionDefault'),
+  ('SalesContacts', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RuleConditionDefault'),
+  ('SupportCases', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RuleConditionDefault')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsMailRuleActions VALUES
+  ('MoveToFolder', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RuleActionDefault'),
+  ('AutoReply', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RuleActionDefault'),
+  ('Forward', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RuleActionDefault'),
+  ('ImportAttachment', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RuleActionDefault'),
+  ('ChangeAddress', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RuleActionDefault')
+ON CONFLICT DO NOTHING;
+-- A saved mail goes through the spam filter, then through the rules of its folder; a deleted mail
+-- folder takes its mails along; the timer syncs auto-sync folders; a logout clears the deleted
+-- folder; server processes run the rules over a folder and delete a folder's mails.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('Mail', 'SaveInfo', 2, 1, 4, 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.SpamFilter'),
+  ('Mail', 'SaveInfo', 2, 2, 4, 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RuleCheckCondition'),
+  ('EntityDelete', 'IncomeFolders', 0, 1, 3, 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.DeleteFolder'),
+  ('EntityDelete', 'IncomeFolders', 1, 1, 3, 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.DeleteFolder'),
+  ('TimerService', 'Timer', 1, 1, 3, 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.TimerGetMails'),
+  ('Workplace', 'Logout', 1, 1, 3, 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.ClearDeletedFolder')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('MailRunRules', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RunRulesProcess', 50),
+  ('MailDeleteFolderMails', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RunDeleteFolderMailsProcess', 50)
+ON CONFLICT DO NOTHING;

@@ -47,17 +47,17 @@ Public Class CheckboxPage
             oRs = DataMethods.grsGetDBRecordset(oInfoASPCMS.oClientInfo, "*", _
                                             "tdCMSCheckboxs left outer join tdCMSSiteTypeFields " & _
                                             "on tdCMSCheckboxs.SiteTypeFieldID=tdCMSSiteTypeFields.SiteTypeFieldID", _
-                                            "ContentID=" & lContentID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+                                            "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDataSourceData)
             If Not oRs.EOF Then
-                sInternalName = oRs.get_Fields("InternalName").sValue
-                sStatusName = oRs.get_Fields("InternalNameExtensionStatus").sValue
-                sInternalNameIndi = oRs.get_Fields("NameIndividual").sValue
-                sScript = oRs.get_Fields("Script").sValue
-                sScriptInclude = oRs.get_Fields("ScriptInclude").sValue
-                sValueField = oRs.get_Fields("ValueField").sValue
-                sValueFix = oRs.get_Fields("ValueFix").sValue
-                sTabIndex = oRs.get_Fields("TabIndex").sValue
-                lFormatID = oRs.get_Fields("FormatID").lValue
+                sInternalName = oRs.Fields("InternalName").sValue
+                sStatusName = oRs.Fields("InternalNameExtensionStatus").sValue
+                sInternalNameIndi = oRs.Fields("NameIndividual").sValue
+                sScript = oRs.Fields("Script").sValue
+                sScriptInclude = oRs.Fields("ScriptInclude").sValue
+                sValueField = oRs.Fields("ValueField").sValue
+                sValueFix = oRs.Fields("ValueFix").sValue
+                sTabIndex = oRs.Fields("TabIndex").sValue
+                lFormatID = oRs.Fields("FormatID").lValue
             End If
             oRs.Close()
 
@@ -130,7 +130,7 @@ Public Class CheckboxPage
                 If sInternalName <> "" Then
                     oFastString.bAppend(" ID=""" & sInternalName & ASPCMSFunctions.gsStatusGetValue(oInfoASPCMS, DataTypeFunctions.glCInt(sStatusName), True, True) & """ ")
                     oFastString.bAppend(" NAME=""" & sInternalName & ASPCMSFunctions.gsStatusGetValue(oInfoASPCMS, DataTypeFunctions.glCInt(sStatusName), True, True) & """ ")
-                    oInfoASPCMS.oCMSInfos.set_Prop("TEMPNoCache" & lContentID, -1)
+                    oInfoASPCMS.oCMSInfos.Prop("TEMPNoCache" & lContentID) = -1
                 End If
             Else
                 ' Without an internal name the tag gets no ID or NAME at all.
@@ -234,26 +234,26 @@ Public Class ComboPage
             oRs = DataMethods.grsGetDBRecordset(oInfoASPCMS.oClientInfo, "*", _
                                             "tdCMSCombo left outer join tdCMSSiteTypeFields " & _
                                             "on tdCMSCombo.SiteTypeFieldID=tdCMSSiteTypeFields.SiteTypeFieldID", _
-                                            "ContentID=" & lContentID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+                                            "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDataSourceData)
             If Not oRs.EOF Then
-                sInternalName = oRs.get_Fields("InternalName").sValue
-                sValueField = oRs.get_Fields("ValueField").sValue
-                sValueFix = oRs.get_Fields("ValueFix").sValue
-                sCombo = oRs.get_Fields("Combo").sValue
-                sListDesc = oRs.get_Fields("ListDesc").sValue
-                sListValue = oRs.get_Fields("ListValue").sValue
-                sParam = oRs.get_Fields("Param").sValue
-                bNullAllowed = oRs.get_Fields("NullAllowed").bValue
-                sStatusName = oRs.get_Fields("InternalNameExtensionStatus").sValue
-                sInternalNameIndi = oRs.get_Fields("NameIndividual").sValue
-                sScript = oRs.get_Fields("Script").sValue
-                sScriptInclude = oRs.get_Fields("ScriptInclude").sValue
-                sNullEntry = oRs.get_Fields("NullEntry").sValue
-                lParamStatusID = oRs.get_Fields("ParamStatusID").lValue
-                sTabIndex = oRs.get_Fields("TabIndex").sValue
-                lEncryptID = oRs.get_Fields("EncryptStatusID").lValue
-                lFormatID = oRs.get_Fields("FormatID").lValue
-                sUserCombo = oRs.get_Fields("UserCombo").sValue
+                sInternalName = oRs.Fields("InternalName").sValue
+                sValueField = oRs.Fields("ValueField").sValue
+                sValueFix = oRs.Fields("ValueFix").sValue
+                sCombo = oRs.Fields("Combo").sValue
+                sListDesc = oRs.Fields("ListDesc").sValue
+                sListValue = oRs.Fields("ListValue").sValue
+                sParam = oRs.Fields("Param").sValue
+                bNullAllowed = oRs.Fields("NullAllowed").bValue
+                sStatusName = oRs.Fields("InternalNameExtensionStatus").sValue
+                sInternalNameIndi = oRs.Fields("NameIndividual").sValue
+                sScript = oRs.Fields("Script").sValue
+                sScriptInclude = oRs.Fields("ScriptInclude").sValue
+                sNullEntry = oRs.Fields("NullEntry").sValue
+                lParamStatusID = oRs.Fields("ParamStatusID").lValue
+                sTabIndex = oRs.Fields("TabIndex").sValue
+                lEncryptID = oRs.Fields("EncryptStatusID").lValue
+                lFormatID = oRs.Fields("FormatID").lValue
+                sUserCombo = oRs.Fields("UserCombo").sValue
             End If
             oRs.Close()
 
@@ -347,7 +347,7 @@ Public Class ComboPage
                     End If
                     sDisabled = sInternalName & sStatusValue
 
-                    oInfoASPCMS.oCMSInfos.set_Prop("TEMPNoCache" & lContentID, -1)
+                    oInfoASPCMS.oCMSInfos.Prop("TEMPNoCache" & lContentID) = -1
                 End If
             End If
 
@@ -438,12 +438,12 @@ Public Class DetailLayoutPage
             ' and renders nothing.
             oRs = DataMethods.gfrsGetFastRecordset(oInfoASPCMS.oClientInfo, "tdCMSDetailLayouts.LayoutID,SiteTypeID,AbsoluteGroup", _
                                         "tdCMSDetailLayouts inner join tdCMSLayouts on tdCMSDetailLayouts.LayoutID = tdCMSLayouts.LayoutID", _
-                                        "ContentID=" & lContentID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+                                        "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDataSourceData)
 
             If Not oRs.EOF Then
-                lLayoutID = oRs.get_Fields(0).lValue
-                lSiteTypeID = oRs.get_Fields(1).lValue
-                lGroupID = oRs.get_Fields(2).lValue
+                lLayoutID = oRs.Fields(0).lValue
+                lSiteTypeID = oRs.Fields(1).lValue
+                lGroupID = oRs.Fields(2).lValue
             End If
 
             'Layout holen:
@@ -497,7 +497,7 @@ Public Class EventPage
         Try
             oInfoASPCMS = CType(oInfo, ASPCMSInfo)
 
-            oRs = DataMethods.grsGetDBRecordset(oInfoASPCMS.oClientInfo, "*", "tdCMSContentEvent", "ContentID=" & lContentID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+            oRs = DataMethods.grsGetDBRecordset(oInfoASPCMS.oClientInfo, "*", "tdCMSContentEvent", "ContentID=" & lContentID, "", "", wfEnumDataSources.wfDataSourceData)
 
             ' A missing row or an empty event name renders nothing, and the event is not
             ' raised.

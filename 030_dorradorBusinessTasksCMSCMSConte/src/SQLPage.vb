@@ -81,13 +81,13 @@ Public Class SQLPage
                     sWhereAdd = oCMSInfo.oCMSInfos.sProp("Status_" & lSQLTableFieldsClauseStatus)
                     'Typ validieren
                     Select Case oRSsql.Fields(0).Type
-                        Case wfEnumDataTypes.dtDate
+                        Case wfEnumDataTypes.wfDataTypeDate
                             sWhereAdd = sSelectWhere & "=" & DataTools.gsDate2Sql(sWhereAdd)
-                        Case wfEnumDataTypes.dtInteger
+                        Case wfEnumDataTypes.wfDataTypeInt
                             sWhereAdd = sSelectWhere & "=" & DataTypeFunctions.glCInt(sWhereAdd)
-                        Case wfEnumDataTypes.dtNumDouble
+                        Case wfEnumDataTypes.wfDataTypeNumber
                             sWhereAdd = sSelectWhere & "=" & Str(DataTypeFunctions.gcCCur(sWhereAdd))
-                        Case wfEnumDataTypes.dtString
+                        Case wfEnumDataTypes.wfDataTypeString
                             sWhereAdd = sSelectWhere & "=" & DataTools.gsStr2Sql(sWhereAdd)
                     End Select
                     oRSsql.Close()

@@ -1,6 +1,5 @@
 using dorrador.Sys.Data;
 using dorrador.Sys.Email;
-using dorrador.Sys.Email.Provider;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;

@@ -4,7 +4,6 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Email;
 using dorrador.Sys.FileObjects;
-using dorrador.Sys.Email.Provider;
 using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.MailTools

@@ -1,6 +1,6 @@
 namespace dorrador.BusinessTasks.Stock.StockMovement
 {
-    public class PublicEnums
+    public class PublicEnums : dorrador.Sys.Data.PublicEnums
     {
         /// <kind>Enum</kind>
         public enum wfEnumStockProcessModes

@@ -1118,12 +1118,12 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 return moMovementJourMainInt;
             }
         }
-        private Valuation moValuation
+        private StockValuation.Valuation moValuation
         {
             get
             {
                 if (moValuationInt == null)
-                    moValuationInt = new Valuation();
+                    moValuationInt = new StockValuation.Valuation();
                 return moValuationInt;
             }
         }

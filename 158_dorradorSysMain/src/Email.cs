@@ -37,7 +37,7 @@ namespace dorrador.Sys.Email
     /// sSMTPDomain, bSMTPUseSSL), else to the one the option SMTPServer names, else to localhost,
     /// as the licence registration does. Address lists and their aliases are separated by ";".
     /// </summary>
-    public class EmailClient
+    public partial class EmailClient
     {
         public string sFrom = "", sFromAlias = "", sSender = "";
         public string sTo = "", sToAlias = "", sCC = "", sCCAlias = "", sBCC = "";
@@ -145,7 +145,7 @@ namespace dorrador.Sys.Email
     /// A mail address, "Alias &lt;name@host&gt;", and the address (tdAddresses) or contact
     /// (tdContacts) of the program whose EMail column holds it.
     /// </summary>
-    public class EMailAddress
+    public partial class EMailAddress
     {
         public string sEMail = "", sEMailAlias = "";
         public int lAddressID, lContactID;

@@ -11,6 +11,15 @@ namespace dorrador.BusinessTasks.Base.General
         {
             return glSave(oClientInfo, bCheckResources, false);
         }
+
+        /// <summary>
+        /// Marks the loaded task done (TaskDone -1) and saves it.
+        /// </summary>
+        public bool gbSetTaskDone(ClientInfo oClientInfo)
+        {
+            oMember.set_Prop("TaskDone", -1);
+            return glSave(oClientInfo, false, false) != 0;
+        }
     }
 
     /// <summary>
