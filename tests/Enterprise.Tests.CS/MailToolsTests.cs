@@ -1,0 +1,184 @@
+using System;
+using System.Data;
+using dorrador.Sys.Data;
+using dorrador.Sys.DataConnection;
+using dorrador.Sys.Email;
+using dorrador.Sys.Main;
+using Xunit;
+
+// 091 dorrador.BusinessTasks.Base.MailTools: the mail client's handlers and server processes,
+// reached through the rows of db/schema.sql (tsSysEvents, tsServerProcesses, tsMailRule*), on mails
+// of the store in 158 (dorrador.Sys.Email.EMail). Folders 99xx of the owner MT1.
+[Collection("Mail")]
+public class MailToolsTests
+{
+    const string ClientID = "wf00000000-0000-0000-0000-000000000001";
+
+    static ClientInfo goSession()
+    {
+        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
+        {
+            cnn.Open();
+            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
+            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
+            oParam.Value = ClientID;
+            cmd.Parameters.Add(oParam);
+            cmd.ExecuteNonQuery();
+        }
+        return ClientLogin.goGetClientInfo(ClientID, "");
+    }
+
+    static void mFolder(ClientInfo oClientInfo, int lFolderID, string sType, string sOwner = "MT1", int lParentID = 0)
+    {
+        DataMethods2.glDBDelete(oClientInfo, "tdMailContents", "MailID IN (SELECT MailID FROM tdMailInfos WHERE FolderID=" + lFolderID + ")");
+        DataMethods2.glDBDelete(oClientInfo, "tdMailInfos", "FolderID=" + lFolderID);
+        DataMethods2.glDBDelete(oClientInfo, "tdMailFolderProperties", "MailFolderID=" + lFolderID);
+        DataMethods2.glDBDelete(oClientInfo, "tdMailRules", "FolderID=" + lFolderID);
+        DataMethods2.glDBDelete(oClientInfo, "tdMailFolders", "MailFolderID=" + lFolderID);
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailFolders(MailFolderID,MailFolderName,MailFolderType,Owner,ParentFolderID) VALUES (" +
+            lFolderID + ",'F" + lFolderID + "','" + sType + "','" + sOwner + "'," + lParentID + ")");
+    }
+
+    static EMail goSaveMail(ClientInfo oClientInfo, int lFolderID, string sFrom, string sSubject, string sOwner = "MT1")
+    {
+        var oMail = new EMail { lFolderID = lFolderID, sOwner = sOwner, sSubject = sSubject, oFrom = new EMailAddress(sFrom) };
+        oMail.colTo.Add(new EMailAddress("mt1@127.0.0.1"));
+        oMail.colMailBody.Add(new EMailContent { sContentBody = "Text" });
+        Assert.True(oMail.gbSaveInfo(oClientInfo));
+        return oMail;
+    }
+
+    static int mlFolderOf(ClientInfo oClientInfo, EMail oMail) => FolderFunctions.glGetMailFolderID(oClientInfo, oMail.lMailID);
+
+    [Fact]
+    public void SpamFilterMovesASavedMailOfABlockedSender()
+    {
+        var oClientInfo = goSession();
+        mFolder(oClientInfo, 9911, "mfIncome");
+        mFolder(oClientInfo, 9912, "mfSpam");
+        DataMethods2.glDBDelete(oClientInfo, "tdSpamFilter", "Owner='MT1'");
+        DataMethods2.glDBDelete(oClientInfo, "tdSpamSubjectList", "Owner='MT1'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSpamFilter(Owner,MailAddress,Spam) VALUES ('MT1','spam@x.test',-1),('MT1','friend@x.test',0)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSpamSubjectList(Owner,Subject) VALUES ('MT1','WIN')");
+
+        Assert.Equal(9912, mlFolderOf(oClientInfo, goSaveMail(oClientInfo, 9911, "spam@x.test", "Hello")));
+        Assert.Equal(9911, mlFolderOf(oClientInfo, goSaveMail(oClientInfo, 9911, "other@x.test", "Hello")));
+    }
+
+    [Fact]
+    public void SpamSubjectListCatchesUnknownSendersButNotAllowedOnes()
+    {
+        var oClientInfo = goSession();
+        mFolder(oClientInfo, 9911, "mfIncome");
+        mFolder(oClientInfo, 9912, "mfSpam");
+        DataMethods2.glDBDelete(oClientInfo, "tdSpamFilter", "Owner='MT1'");
+        DataMethods2.glDBDelete(oClientInfo, "tdSpamSubjectList", "Owner='MT1'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSpamFilter(Owner,MailAddress,Spam) VALUES ('MT1','friend@x.test',0)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSpamSubjectList(Owner,Subject) VALUES ('MT1','WIN')");
+
+        Assert.Equal(9912, mlFolderOf(oClientInfo, goSaveMail(oClientInfo, 9911, "other@x.test", "You WIN now")));
+        Assert.Equal(9911, mlFolderOf(oClientInfo, goSaveMail(oClientInfo, 9911, "friend@x.test", "You WIN now")));
+    }
+
+    static void mRule(ClientInfo oClientInfo, int lRuleID, int lFolderID, string sSubject, int lTargetID)
+    {
+        foreach (string sTable in new[] { "tdMailRules", "tdMailRuleConditions", "tdMailRuleConditionProperties", "tdMailRuleActions", "tdMailRuleActionProperties" })
+            DataMethods2.glDBDelete(oClientInfo, sTable, "MailRuleID=" + lRuleID);
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailRules(MailRuleID,FolderID,OnSave,AllConditions) VALUES (" + lRuleID + "," + lFolderID + ",-1,0)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailRuleConditions(MailRuleID,MailConditionName) VALUES (" + lRuleID + ",'Subject')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailRuleConditionProperties(MailRuleID,MailConditionName,ConditionName,ConditionProp) VALUES (" + lRuleID + ",'Subject','Subject','" + sSubject + "')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailRuleActions(MailRuleID,MailActionName) VALUES (" + lRuleID + ",'MoveToFolder')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailRuleActionProperties(MailRuleID,MailActionName,ActionName,ActionProp) VALUES (" + lRuleID + ",'MoveToFolder','FolderID','" + lTargetID + "')");
+    }
+
+    [Fact]
+    public void FolderRuleMovesAMatchingMailWhenItIsSaved()
+    {
+        var oClientInfo = goSession();
+        mFolder(oClientInfo, 9921, "mfIncome");
+        mFolder(oClientInfo, 9922, "mfIncome");
+        mRule(oClientInfo, 9921, 9921, "Order", 9922);
+
+        Assert.Equal(9922, mlFolderOf(oClientInfo, goSaveMail(oClientInfo, 9921, "a@x.test", "Re: Order 42")));
+        Assert.Equal(9921, mlFolderOf(oClientInfo, goSaveMail(oClientInfo, 9921, "a@x.test", "Hello")));
+    }
+
+    [Fact]
+    public void RulesProcessAppliesTheChosenRulesToAFolder()
+    {
+        var oClientInfo = goSession();
+        mFolder(oClientInfo, 9923, "mfIncome");
+        mFolder(oClientInfo, 9924, "mfIncome");
+        EMail oOrder = goSaveMail(oClientInfo, 9923, "a@x.test", "Order 7"), oOther = goSaveMail(oClientInfo, 9923, "a@x.test", "Hello");
+        // Set up after saving: the rule is not one of the folder's save rules, only the process runs it.
+        mRule(oClientInfo, 9923, 0, "Order", 9924);
+        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='MailRunRules'");
+
+        int lCount = 0;
+        Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "MailRunRules", "<Params><txtMailFolderID>9923</txtMailFolderID><cboReadMode>0</cboReadMode><RuleIDs>9923</RuleIDs></Params>", ref lCount));
+        Assert.Equal(2, lCount);
+        bool bEnd = false;
+        int lItem = 0;
+        while (!bEnd) Assert.True(ServerProcess.gbProcessItems(oClientInfo, "MailRunRules", ref bEnd, ref lItem));
+
+        Assert.Equal(9924, mlFolderOf(oClientInfo, oOrder));
+        Assert.Equal(9923, mlFolderOf(oClientInfo, oOther));
+    }
+
+    [Fact]
+    public void DeleteProcessRemovesAFoldersMails()
+    {
+        var oClientInfo = goSession();
+        mFolder(oClientInfo, 9931, "mfIncome");
+        goSaveMail(oClientInfo, 9931, "a@x.test", "One");
+        goSaveMail(oClientInfo, 9931, "a@x.test", "Two");
+        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='MailDeleteFolderMails'");
+
+        int lCount = 0;
+        Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "MailDeleteFolderMails", "<Params><MailFolderID>9931</MailFolderID><Complete>-1</Complete></Params>", ref lCount));
+        Assert.Equal(2, lCount);
+        bool bEnd = false;
+        int lItem = 0;
+        while (!bEnd) Assert.True(ServerProcess.gbProcessItems(oClientInfo, "MailDeleteFolderMails", ref bEnd, ref lItem));
+
+        Assert.Equal("", FolderFunctions.gsGetFolderMailIDs(oClientInfo, 9931));
+    }
+
+    [Fact]
+    public void DeletingAFolderWarnsAndTakesTheMailsOfItsSubfoldersAlong()
+    {
+        var oClientInfo = goSession();
+        mFolder(oClientInfo, 9941, "mfIncome");
+        mFolder(oClientInfo, 9942, "mfIncome", "MT1", 9941);
+        goSaveMail(oClientInfo, 9941, "a@x.test", "Top");
+        goSaveMail(oClientInfo, 9942, "a@x.test", "Sub");
+
+        Assert.NotEqual("", SysEvents.gsRaiseInfoEvent(oClientInfo, "EntityDelete", "IncomeFolders", "9941"));
+        string sMsg = "";
+        Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "EntityDelete", "IncomeFolders", "9941", ref sMsg));
+
+        Assert.Equal("", FolderFunctions.gsGetFolderMailIDs(oClientInfo, 9941));
+        Assert.Equal("", FolderFunctions.gsGetFolderMailIDs(oClientInfo, 9942));
+    }
+
+    [Fact]
+    public void TimerPushesTheTickOnWhenNoFolderSyncsByItself()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tdMailFolderProperties", "PropertyName='AutoSynchron'");
+        DataMethods2.glDBDelete(oClientInfo, "tdGeneralProperties", "PropertyName LIKE 'TimerServiceHandler%'");
+        DataMethods2.glDBDelete(oClientInfo, "tsSettings", "Setting='SetLastTimerTick'");
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tsDatabases SET LastTimerTick=NULL");
+
+        string sMsg = "";
+        Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "TimerService", "Timer", "", ref sMsg));
+        Assert.Equal(DateTime.Today.AddDays(2).AddHours(1), DataMethods.gdtGetDBValue(oClientInfo, "LastTimerTick", "tsDatabases", "DatabaseName='enterprise'", DateTime.MinValue));
+
+        // The setting SetLastTimerTick=NO leaves the tick as it is.
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tsDatabases SET LastTimerTick=NULL");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsSettings(Setting,SettingValue) VALUES ('SetLastTimerTick','NO')");
+        Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "TimerService", "Timer", "", ref sMsg));
+        DataMethods2.glDBDelete(oClientInfo, "tsSettings", "Setting='SetLastTimerTick'");
+        Assert.Equal(DateTime.MinValue, DataMethods.gdtGetDBValue(oClientInfo, "LastTimerTick", "tsDatabases", "DatabaseName='enterprise'", DateTime.MinValue));
+    }
+}
