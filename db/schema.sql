@@ -953,6 +953,17 @@ CREATE TABLE IF NOT EXISTS tdWorkplaceUserSettings (UserName varchar(50), PageNa
 CREATE TABLE IF NOT EXISTS tsTasks (TaskID integer PRIMARY KEY);
 ALTER TABLE tsTasks ADD COLUMN IF NOT EXISTS UserName varchar(50), ADD COLUMN IF NOT EXISTS TaskDone smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tsTaskReads (ReadID integer PRIMARY KEY, TaskID integer, UserName varchar(50), ReadState integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tsFavorites (FavoriteIndex integer, UserName varchar(50), FavoriteCmdID varchar(255),
+  FavoriteAutostart smallint NOT NULL DEFAULT 0, PRIMARY KEY (UserName, FavoriteIndex));
+CREATE TABLE IF NOT EXISTS tsFrontendEvents (EventPublisher varchar(100), EventName varchar(100), EventType integer NOT NULL DEFAULT 0,
+  EventIndex integer NOT NULL DEFAULT 0, CallbackEvent smallint NOT NULL DEFAULT 0, PartnerID varchar(50), ModuleID varchar(50), ActionCommand text,
+  PRIMARY KEY (EventPublisher, EventName, EventType, EventIndex));
+INSERT INTO tsFrontendEvents (EventPublisher, EventName, EventType, EventIndex, CallbackEvent, PartnerID, ModuleID, ActionCommand) VALUES
+  ('AspTools', 'Load', 1, 1, 0, '', '', 'mShowHint()'), ('AspTools', 'Load', 1, 2, 0, 'P1', 'M1', 'mModuleHint()'),
+  ('AspTools', 'Load', 1, 3, -1, '', '', 'mCheck(oParams, oRes); fnNext()') ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tsTextEditorTemplates (TemplateName varchar(100) PRIMARY KEY, TemplateXML text);
+INSERT INTO tsTextEditorTemplates (TemplateName, TemplateXML) VALUES ('ALL', '<Template><wfDialogRow><wfDialogCol><TYPE>Bold</TYPE></wfDialogCol>'
+  || '<wfDialogCol><TYPE>Italic</TYPE></wfDialogCol><wfDialogCol><TYPE>Undo</TYPE></wfDialogCol></wfDialogRow></Template>') ON CONFLICT DO NOTHING;
 ALTER TABLE tsUserGroups ADD COLUMN IF NOT EXISTS UserGroupDesc varchar(255), ADD COLUMN IF NOT EXISTS ListViewSettingUser varchar(50);
 INSERT INTO tsUserGroups (UserGroupInitials, UserGroupName, UserGroupDesc) VALUES ('WPG', 'Workplace', 'Workplace') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserGroupMembers (UserGroup, MemberName, MemberType) VALUES ('WPG', 'EMP', 0) ON CONFLICT DO NOTHING;
@@ -962,6 +973,16 @@ INSERT INTO tsDataCombo (DataComboName, SourceQuery) VALUES
 INSERT INTO tsUserCombo (UserComboName, BusinessComponent, BusinessTaskFullName) VALUES
   ('UserAndGroups', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.UserAndGroups')
   ON CONFLICT DO NOTHING;
+-- The mail senders that the employee may choose: his own address and that of his employee
+-- record (078 EMailCurrentUser).
+ALTER TABLE tsUsers ADD COLUMN IF NOT EXISTS UserEMail varchar(255);
+UPDATE tsUsers SET UserEMail = 'employee@example.org' WHERE UserInitials = 'EMP';
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS EMail varchar(255), ADD COLUMN IF NOT EXISTS Matchcode varchar(100);
+CREATE TABLE IF NOT EXISTS tdEmployees (EmployeeID integer PRIMARY KEY, AddressID integer, UserAccount varchar(50));
+CREATE TABLE IF NOT EXISTS tdContacts (ContactID integer PRIMARY KEY, AddressID integer, EMail varchar(255), Matchcode varchar(100));
+CREATE TABLE IF NOT EXISTS tdMailingLists (MailingListID integer PRIMARY KEY, MailingListDesc varchar(255), EMail varchar(255));
+INSERT INTO tdAddresses (AddressID, EMail, Matchcode) VALUES (9770, 'sales@example.org', 'Sales') ON CONFLICT DO NOTHING;
+INSERT INTO tdEmployees (EmployeeID, AddressID, UserAccount) VALUES (9770, 9770, 'EMP') ON CONFLICT DO NOTHING;
 -- 091: the mail store (dorrador.Sys.Email.EMail in 158): a mail's header row and its bodies and
 -- attachments; folder types with the provider that fills them; mail rules; mailing lists
 ALTER TABLE tdMailInfos ADD COLUMN IF NOT EXISTS Owner varchar(50), ADD COLUMN IF NOT EXISTS MailFrom varchar(1000),
@@ -1026,3 +1047,11 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
   ('MailRunRules', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RunRulesProcess', 50),
   ('MailDeleteFolderMails', 'dorrador.BusinessTasks.Base.MailTools', 'dorrador.BusinessTasks.Base.MailTools.RunDeleteFolderMailsProcess', 50)
 ON CONFLICT DO NOTHING;
+-- 091: who has read a mail, and a mail's answer and notification state.
+CREATE TABLE IF NOT EXISTS tdMailReads (MailID integer, UserInitials varchar(50), ReadDate timestamp, PriorityID integer NOT NULL DEFAULT 0,
+  MailCategoryID integer NOT NULL DEFAULT 0);
+ALTER TABLE tdMailInfos ADD COLUMN IF NOT EXISTS ToSendNotification smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AnswerState integer NOT NULL DEFAULT 0;
+-- 111: a fetched mail's server ID and the POP3 folder it came from; the folders' error log (091).
+ALTER TABLE tdMailInfos ADD COLUMN IF NOT EXISTS OrigFolderID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MessageProviderID varchar(255);
+CREATE TABLE IF NOT EXISTS tdMailFolderErrorLog (LogID integer PRIMARY KEY, FolderID integer, ErrMessage text, TaskID integer NOT NULL DEFAULT 0,
+  ErrorStart timestamp, ErrorEnd timestamp);

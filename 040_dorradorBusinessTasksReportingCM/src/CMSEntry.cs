@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			string Order = string.Empty;
 			string Clause = string.Empty;
 			int chkWithContacts = 0;
-			PageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.CurrentPage);
+			PageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			chkWithContacts = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "chkWithContacts", "0"));
 			Order = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
 			// This strips every character except word characters, dots, commas, whitespace and
@@ -172,7 +172,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			int count = 0;
 			string Clause = "(InActive=0 AND CMSEntry=-1)";
 			Clause = DataTools.gsClauseAnd(Clause, msGetClauseBody(oClientInfo, sParams, 0));
-			retCount = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.CurrentPage);
+			retCount = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			count = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdAddresses a", Clause, "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// Ceiling division: 45 addresses at page size 20 give 44/20+1 = 3 pages, and no rows
 			// give 0 pages. Only addresses with portal access themselves are counted here.

@@ -61,7 +61,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 		//===================================================================================
 		public Recordset grsGetRptBody (ClientInfo oClientInfo, string sParams, int lPage)
 		{
-			int iPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.CurrentPage);
+			int iPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			// The HIDDEN columns carry log types and the log value, used only to fill Detail
 			// below. Detail is cast to NVARCHAR(255) so the column can hold the descriptions
 			// written into it.
@@ -108,7 +108,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			int retCount = 1;
 			int count = 0;
 			string Clause = msGetClauseBody(oClientInfo, sParams);
-			retCount = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.CurrentPage);
+			retCount = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			// The joins must match the body's table list, since the filter and the row count have
 			// to agree with what the body pages through.
 			count = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdCMSLog " + " left join tdCMSSites on tdcmslog.SiteID=tdcmssites.SiteID " + 

@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 						   "LEFT JOIN tdContacts c ON c.ContactID=fe.ContactID";
 
 			int count = 1;
-			int pageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.CurrentPage);
+			int pageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string filter = msGetClause(oClientInfo, sParams); 
 
 			count = DataMethods.glGetDBCount (oClientInfo, table, filter);
@@ -96,7 +96,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 				sOrder = string.Empty;
 			string sClause = msGetClause(oClientInfo, sParams);
 			bool withIp = DataTypeFunctions.gbCBool(XmlFunctions.glGetXMLTextValue(sParams, "chkWithIP", 0));
-			int pageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.CurrentPage);
+			int pageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			// SQL spezifisch
 			string fields = "fg.ForumGroupDesc,ft.ForumTopicDesc,a.AddressID As EntityAddresses,a.Matchcode,c.Matchcode,fe.ForumEntryID As EntityCMSForumEntries,fe.EntryName,fe.EntryContent,'' AS EntryPublish,fe.CreationDate,fe.EntryPublish AS HiddenEntryPublish";

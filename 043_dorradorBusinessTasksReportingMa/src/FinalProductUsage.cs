@@ -89,7 +89,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
 
 			if (lCount > 0)
 			{
-				int lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.Printing);
+				int lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
 				return (lCount - 1) / lPageSize + 1;
 			} else
 				return 0;
@@ -117,7 +117,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
 			Recordset rs;
 			string sSQL, sClause;
 			string sOrder;
-			int lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.Printing);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			string sNetValue, sGrossValue;
 

@@ -89,7 +89,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
 			string sSQL, sClause;
 			string sOrder;
 
-			int lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.Printing);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			string sNetValue, sGrossValue;
 
@@ -206,7 +206,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
 
 			if (lCount > 0)
 			{
-				int lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.Printing);
+				int lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
 				return (lCount - 1) / lPageSize + 1;
 			} else
 				return 0;

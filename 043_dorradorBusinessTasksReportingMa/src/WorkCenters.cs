@@ -44,7 +44,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
             string sSQL, sClause, sOrder;
             int lPageSize;
 
-            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeRtfLarge);
+            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sSQL = "SELECT WorkCenterNumber, ISNULL(Name1, '') + ' ' + ISNULL(Name2, '') AS Bezeichnung, WorkCenterGroupName FROM tdWorkcenters";
 
             sClause = this.msGetClause(oClientInfo, sParams);
@@ -96,7 +96,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
 
             if (lCount > 0)
             {
-                lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeRtfLarge);
+                lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return ((lCount - 1) / lPageSize) + 1;
             }
             return 0;

@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
             string sSQL, sClause, sOrder;
             int lPageSize;
 
-            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeRtfLarge);
+            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sSQL = "SELECT tdWorkProcesses.WorkProcessNumber, ISNULL(tdWorkProcesses.Name1, '') + ' ' + ISNULL(tdWorkProcesses.Name2, '') AS Bezeichnung, tdWorkProcesses.WorkProcessGroup, tdWorkcenters.WorkCenterNumber "
                 + "FROM tdWorkProcesses LEFT OUTER JOIN tdWorkcenters ON tdWorkProcesses.WorkcenterID = tdWorkcenters.WorkCenterID";
 
@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
 
             if (lCount > 0)
             {
-                lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeRtfLarge);
+                lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return ((lCount - 1) / lPageSize) + 1;
             }
             return 0;

@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.ShopConnector
         {
             // The page size is stored here and reused by grsGetRptBody, so the page count must be
             // requested before any body page.
-            mlPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeList);
+            mlPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int lCount = DataMethods.glGetDBCount(oClientInfo, "tdSCLogging a", msGetClause(oClientInfo, sParams));
             if (lCount > 0)
                 return (lCount - 1) / mlPageSize + 1;

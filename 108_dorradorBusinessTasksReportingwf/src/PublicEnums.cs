@@ -14,6 +14,10 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 			wfAlignLeft,
 			wfAlignCenter,
 			wfAlignRight,
+			// The names the report classes use for the three alignments.
+			wfLeft = wfAlignLeft, wfaeNone = wfAlignLeft, alLeft = wfAlignLeft, LEFT = wfAlignLeft, wfRptAlignLeft = wfAlignLeft, wfAlgnLeft = wfAlignLeft, ALIGN_LEFT_TOP = wfAlignLeft, wfAlLeft = wfAlignLeft, algLeft = wfAlignLeft, wfERA_Left = wfAlignLeft, Left = wfAlignLeft, lLeft = wfAlignLeft, wfEnumAlignLeft = wfAlignLeft, wfEnumALeft = wfAlignLeft, alnLeft = wfAlignLeft, eLeft = wfAlignLeft, wfALeft = wfAlignLeft, AlignLeft = wfAlignLeft, wfENUM_LEFT = wfAlignLeft, afAlignLeft = wfAlignLeft, wfRptLeft = wfAlignLeft, aliLeft = wfAlignLeft, wfRptJustify = wfAlignLeft,
+			wfRight = wfAlignRight, wfERA_Right = wfAlignRight, wfRptAlignRight = wfAlignRight, Right = wfAlignRight, lRight = wfAlignRight, wfEnumAlignRight = wfAlignRight, wfRptRight = wfAlignRight, AlignRight = wfAlignRight, wfEnumARight = wfAlignRight, wfENUM_RIGHT = wfAlignRight, alnRight = wfAlignRight, alRight = wfAlignRight, afAlignRight = wfAlignRight, RIGHT = wfAlignRight, wfAlgnRight = wfAlignRight,
+			araCenter = wfAlignCenter, Center = wfAlignCenter, wfAlCenter = wfAlignCenter, wfRptAlignCenter = wfAlignCenter
 		}
 		
 		/// <summary>

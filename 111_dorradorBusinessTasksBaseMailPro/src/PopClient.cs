@@ -5,7 +5,7 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 using dorrador.Sys.Data;
 using dorrador.Sys.Email;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.BusinessTasks.Base.MailTools;
 using dorrador.BusinessTasks.Base.MailProvider.Pop3Transfer;
 using static dorrador.BusinessTasks.Base.MailProvider.Pop3.Pop3Functions;

@@ -46,10 +46,10 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
       moClientInfo = oClientInfo;
       moFolderInfo = oFolderInfo;
 
-      string sServer = oFolderInfo.sProp("Server", "");
-      int iPort = oFolderInfo.lProp("Port");
-      bool bUseSSL = oFolderInfo.bProp("UseSSL");
-      mbLogInfo = oFolderInfo.bProp("LogInfo");
+      string sServer = oFolderInfo.get_sProp("Server", "");
+      int iPort = oFolderInfo.get_lProp("Port");
+      bool bUseSSL = oFolderInfo.get_bProp("UseSSL");
+      mbLogInfo = oFolderInfo.get_bProp("LogInfo");
 
       if (bUseSSL)
       {
@@ -87,7 +87,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
     {
       Pop3Authentication oAuth;
       // Codes: 1 APOP, 2 CRAM-MD5, 9 OAuth2; any other value uses clear-text login.
-      switch (moFolderInfo.lProp("AuthMethod", 0))
+      switch (moFolderInfo.get_lProp("AuthMethod", 0))
       {
         case 1: oAuth = Pop3Authentication.Apop; break;
         case 2: oAuth = Pop3Authentication.CramMD5; break;
@@ -100,7 +100,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
         string sToken = null;
         if (oAuth == Pop3Authentication.OAuth2)
         {
-          string sServer = moFolderInfo.sProp("Server", "").ToLower();
+          string sServer = moFolderInfo.get_sProp("Server", "").ToLower();
           // Tokens are only obtained for these host suffixes; for other hosts sToken stays null
           // and the OAuth2 login is attempted with it.
           if (sServer.EndsWith(".gmail.com") || sServer.EndsWith(".office365.com"))
@@ -111,7 +111,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
             // user's credentials.
             if (string.IsNullOrEmpty(sToken) && sServer.EndsWith(".office365.com"))
             {
-              sToken = EmailClient.gsGetTokenForApplication(moClientInfo, moFolderInfo.lProp("FolderID"),
+              sToken = EmailClient.gsGetTokenForApplication(moClientInfo, moFolderInfo.get_lProp("FolderID"),
                 sClientId, User, Password, new string[] { "https://outlook.office365.com/POP.AccessAsUser.All" });
             }
           }

@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
 		Recordset IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
-			int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.RptPageSize);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sSQL = ReportingTools.gsGetOptionalFieldsSQL(oClientInfo,"Addresses","AddressNumber,AddrTitle,Name1,Name2,Street,Street2,PostalCode,City,Country","tdAddresses.","a.");
 			if (sSQL.bIsNotNullOrEmpty()) sSQL=","+sSQL;
 			sSQL = "SELECT a.AddressID AS EntityAddresses, a.AddressNumber, a.AddrTitle, a.Name1, a.Name2, a.Street, a.Street2, CASE WHEN c.CountryDesc IS NULL THEN '' ELSE c.CountryDesc END, a.PostalCode, a.City "+sSQL+" FROM tdAddresses a "
@@ -86,7 +86,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
 			if (lCount > 0)
 			{
-				int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.RptPageSize);
+				int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				return (lCount-1)/lPageSize + 1;
 			}
 			return 0;

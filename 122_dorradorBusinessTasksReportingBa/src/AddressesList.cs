@@ -91,7 +91,7 @@ public class AddressesList : IRptInterface
         //******************************************
 
         //PageSize holen
-        lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPgPrint);
+        lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
         string[] vntTxtTel = StringFunctions.Split("Telefon,Telefon 2,Telefon (privat),Mobiltelefon,Autotelefon,Telefax,Kommunikation 1,Kommunikation 2,Kommunikation 3,Kommunikation 4,Geburtsdatum", ",");
         Dictionary.gbTranslateArray(oClientInfo, ref vntTxtTel);
@@ -409,7 +409,7 @@ public class AddressesList : IRptInterface
         int lCount = DataMethods.glGetDBCount(oClientInfo, "tdAddresses", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         if (lCount > 0)
         {
-            int lSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPgPrint);
+            int lSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             return (lCount - 1) / lSize + 1;
         }
         return 0;

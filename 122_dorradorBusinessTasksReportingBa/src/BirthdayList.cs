@@ -71,7 +71,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 		Recordset IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
 			FastString osQry = new FastString() ;
-			int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.RptPageSize);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			mCreateSELECT(oClientInfo, osQry, sParams);
 
@@ -151,7 +151,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			lCount = DataMethods.glGetDBCount(oClientInfo, sTables, msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lCount > 0)
 			{
-				int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.RptPageSize);
+				int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				return (lCount-1)/lPageSize + 1;
 			}
 			return 0;

@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 		Recordset wfIRptInterface.IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
 			Recordset rs;
-			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfEnumSmallPageSize);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sClause;
 			string sOrder;
 			string sSQL = "SELECT pc.SubProductID AS RptGroupValue, pm.ProductID AS EntityProducts, pm.ProductNumber, pm.Matchcode, pc.Quantity, pc.Unit FROM tdProductTypes pt INNER JOIN tdProducts pm ON pt.ProductTypeID = pm.ProductType INNER JOIN tdProductCombinations pc ON pm.ProductID = pc.MainProductID INNER JOIN tdProducts sp ON pc.SubProductID = sp.ProductID";
@@ -84,7 +84,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			lCount = DataMethods.glGetDBCount(oClientInfo, "tdProductTypes pt INNER JOIN tdProducts pm ON pt.ProductTypeID = pm.ProductType INNER JOIN tdProductCombinations pc ON pm.ProductID = pc.MainProductID INNER JOIN tdProducts sp ON pc.SubProductID = sp.ProductID", msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lCount > 0)
 			{
-				lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfEnumSmallPageSize);
+				lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				return (lCount - 1) / lPageSize + 1;
 			}
 			else

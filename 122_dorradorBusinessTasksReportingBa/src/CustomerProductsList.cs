@@ -110,7 +110,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 		Recordset IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
 			 
-			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeOnlineDBase);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			// Abfrage bilden
 			string sClause;
@@ -212,7 +212,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
 			if(lCount > 0)
 			{
-				lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeOnlineDBase);
+				lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				return ((lCount - 1)/ lPageSize) + 1;
 			}
 			else

@@ -77,7 +77,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
         Recordset IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfRecordProcessingPageSize);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sNetto = Dictionary.gsTranslate(oClientInfo, "Netto");
             string sBrutto = Dictionary.gsTranslate(oClientInfo, "Brutto");
 
@@ -160,7 +160,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
             if (lCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfRecordProcessingPageSize);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return (lCount - 1) / lPageSize + 1;
             }
             else return 0;

@@ -22,7 +22,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             lCount = DataMethods.glGetDBCount(oClientInfo, "tdDocumentCatalogs DC", msGetClause(oClientInfo, sParams));
             if (lCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfRecordProcessingPageSize);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 lRetCount = (lCount - 1) / lPageSize + 1;
             }
 
@@ -73,7 +73,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             sClause = msGetClause(oClientInfo, sParams);
 
             //Recordset vom Backend holen
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfRecordProcessingPageSize);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFieldsList, sTable, sClause, "", sGroupField);
 
             while (!rs.EOF)

@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             int lRowCount = DataMethods.glGetDBCount(oClientInfo, sDBTable, sClause);
             if (lRowCount > 0)
             {
-                int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfCharactersPerRow);
+                int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
                 lRowCount = (lRowCount - 1) / lPageSize + 1;
             }
             return lRowCount;
@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfCharactersPerRow);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             string sMStimmt = Dictionary.gsTranslate(oClientInfo, "stimmt überein").gs2Sql();
             string sMStimmtNicht = Dictionary.gsTranslate(oClientInfo, "stimmt nicht überein").gs2Sql();
             string sNAngefragt = Dictionary.gsTranslate(oClientInfo, "nicht angefragt").gs2Sql();

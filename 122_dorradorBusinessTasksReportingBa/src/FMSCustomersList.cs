@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			glCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdCustomers INNER JOIN tdAddresses ON tdAddresses.AddressID = tdCustomers.AddressID ", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if(glCount > 0)
 			{
-				int glPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeOtherDocuments);
+				int glPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				return ((glCount - 1) / glPageSize + 1);
 			}
 			else
@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			string sClause = "";
 			string sOrder = "tdCustomers.CustomerNumber";
 			string sFields, sTables;
-			int glPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeOtherDocuments);
+			int glPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			sClause = msGetClause(oClientInfo, sParams);
 			sClause = Sys.Data.DataTools.gsClauseAnd(sClause, "tdTaxBusinessPartners.SalesTax=-1");
 			// Felder

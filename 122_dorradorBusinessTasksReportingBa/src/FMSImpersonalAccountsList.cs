@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			glCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdImpersonalAccounts", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if(glCount > 0)
 			{
-				int glPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeOtherDocuments);
+				int glPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				return ((glCount - 1) / glPageSize + 1);
 			}
 			else
@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			dorrador.Sys.Data.Recordset rsDataSource;
 			string sClause, sFields, sTables;
 			string sOrder = "tdImpersonalAccounts.AccountNumber, tdImpersonalAccounts.AccountID";
-			int glPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeOtherDocuments);
+			int glPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			sClause = msGetClause(oClientInfo, sParams);
 			sTables = "tdImpersonalAccounts ";

@@ -77,7 +77,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             var sStmt = "";
             var sClause = "";
             var sOrder = "";
-            var lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.PS_ListingReports);
+            var lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
             switch (XmlFunctions.gsGetXMLText(sParams, "cboMode"))
@@ -249,7 +249,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
             if (lRecordCount > 0)
             {
-                var lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.PS_ListingReports);
+                var lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return ((lRecordCount - 1) / lPageSize) + 1;
             }
 

@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
 			sSQL += " ORDER BY SectorName";
 
-			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeOnlineDBase);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			return DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL);
 		}
 
@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
 			if(lCount > 0)
 			{
-				int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeOnlineDBase);
+				int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				return ((lCount - 1)/ lPageSize) + 1;
 			}
 			else

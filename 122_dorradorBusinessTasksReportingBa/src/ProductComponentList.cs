@@ -32,7 +32,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             if (lRecordCount > 0)
             {
 
-                lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.psLarge);
+                lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
                 return ((lRecordCount - 1) / lPageSize) + 1;
             }
             else
@@ -79,7 +79,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             string sStatusClause;
 
             Dictionary.gbTranslateArray(oClientInfo, ref sTranslations);
-            lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.psLarge);
+            lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
 
             sStatusClause = "CASE pc.Status WHEN 0 then " + sTranslations[0] + " WHEN 1 THEN " + sTranslations[1] + " WHEN 2 THEN "
                 + sTranslations[2] + " WHEN 3 THEN " + sTranslations[3] + " WHEN 4 THEN " + sTranslations[4] + " END AS [Status] ";

@@ -94,7 +94,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
         Recordset IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.psLarge);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
             bool bNoGroups = mbNoGroups(oClientInfo, sParams);
             
             string sClause;
@@ -156,7 +156,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             lRecordCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", DataEnums.wfEnumDataSources.wfDataSourceData);
             if (lRecordCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.psLarge);
+                lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
                 return ((lRecordCount - 1) / lPageSize) + 1;
             }
             else

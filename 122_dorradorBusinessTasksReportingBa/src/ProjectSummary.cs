@@ -77,7 +77,7 @@ Sys.Data.Recordset wfIRptInterface.IRptInterface.grsGetRptBody(Sys.Data.ClientIn
 {
   string sClause = msGetClause(oClientInfo, sParams);
   Sys.Data.Recordset rs;
-  int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPSZ_Reports);
+  int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
   string sDetails = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboDetails");
   int lStateOutput = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams,"cboStateOutput"));
   int lPurchaseSumEvaluationMethod = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams,"cboPurchaseSumEvaluationMethod"));
@@ -403,7 +403,7 @@ int wfIRptInterface.IRptInterface.glGetRptPageCount(Sys.Data.ClientInfo oClientI
   }//if show    
   if (lCount > 0)
   {
-    int PageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPSZ_Reports);
+    int PageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
     return ((lCount - 1) / PageSize + 1);
   }
   else

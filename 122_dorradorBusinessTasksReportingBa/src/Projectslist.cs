@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             int lProjectID = 0; int lProjectCounter = 0; bool bIsSalesOrPurchaseOrder = true;
             Recordset rsPageCleaned;
             string lFrom;
-            lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfNumDefaultPageSizeHTML);
+            lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             lFrom = "tdProjects";
             if ((XmlFunctions.gsGetXMLText(sParams, "chkOrders", "")).bIsNullOrEmpty())
             {
@@ -268,7 +268,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             }
             if (lRetValue > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfNumDefaultPageSizeHTML);
+                lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return (lRetValue - 1) / lPageSize + 1;
             }
             else

@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
         {
             Recordset functionReturnValue;
 
-            int lPageLen = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSize_List);
+            int lPageLen = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sClause, sOrder;
             string sSQL =
                 "SELECT r.RepresentativeID AS RptGroupValue, c.CustomerID AS EntityCustomers, c.CustomerNumber, " +
@@ -125,7 +125,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 "INNER JOIN tdAddresses ac ON ac.AddressID = c.AddressID", sClause);
             if ((lCount > 0))
             {
-                lPageLen = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSize_List);
+                lPageLen = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
                 // Page-Count berechnen
                 return ((lCount - 1) / lPageLen + 1);

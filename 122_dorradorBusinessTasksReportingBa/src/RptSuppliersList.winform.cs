@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             bool bSuppGroups = Editions.gbCheckUserEditions(oClientInfo, "KFM2,WWS,FIL");
             bool bWWS = Editions.gbCheckUserEditions(oClientInfo, "WWS");
 
-            int nPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPSSuppliers);
+            int nPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             string sNET = Dictionary.gsTranslate(oClientInfo, "Netto");
             string sBRUTTO = Dictionary.gsTranslate(oClientInfo, "Brutto");
@@ -153,7 +153,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             lRows = DataMethods.glGetDBCount(oClientInfo, sFrom, msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lRows > 0)
             {
-                lPages = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPSSuppliers);
+                lPages = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return (lRows - 1) / lPages + 1;
             }
             else

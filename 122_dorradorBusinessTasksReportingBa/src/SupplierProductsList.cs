@@ -94,7 +94,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
            string strOrderClause;
            string strClause = string.Empty;
 
-           lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeSubReport);
+           lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
 
            string strStandardClause = "SELECT tdProductSuppliers.SupplierID AS RptGroupValue, tdProductSuppliers.ProductID AS EntityProducts, tdProducts.ProductNumber, tdProducts.Matchcode, tdProducts.Name1, tdProducts.Name2 ,tdProducts.ManufacturerNumber, tdProductSuppliers.ProductPurchaseNumber, tdProductSuppliers.Price, tdProductSuppliers.CurrUnit, tdProductSuppliers.PriceUnit, ISNULL(tdProductSuppliers.PurchaseUnit, tdProducts.BaseUnit) AS Unit, tdProductSuppliers.Discount, CAST(0 AS MONEY) AS CostPrice, tdProductSuppliers.ProcurementTime, tdProductSuppliers.MinQuantity, tdProductSuppliers.PurchaseUnit AS HIDDENPurchaseUnit ,tdProductSuppliers.PriceDecimals AS HIDDENPriceDecimals,tdProducts.ProcurementTime,tdProductSuppliers.DescriptionText, '' AS ProductImg, tdProductSuppliers.PriceDate, tdProductSuppliers.BundleQuantity ,tdManufacturers.ManufacturerName";
             
@@ -203,7 +203,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
             if (lRecords > 0)
             {
-                int lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeSubReport);
+                int lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
                 return (lRecords - 1) / lPageSize + 1;
             }
             else

@@ -131,7 +131,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
 		public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage) {
 			Recordset poRecordset;
             // Berichtszeilen zur Seite einlesen
-			int pnPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageReportDetail);
+			int pnPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             poRecordset = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, pnPageSize, msGetSQL(oClientInfo, sParams, true));
             return poRecordset;
         }
@@ -239,7 +239,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
             int lngCount = DataMethods.glGetDBCount(oClientInfo, "(" + msGetSQL(oClientInfo, sParams, false) + ") as list", "", "*", wfEnumDataSources.wfDataSourceData);
             if (lngCount > 0) {
                 // Größe der Seitenausschnitte einholen
-                int lngPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageReportDetail);
+                int lngPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
                 // This is ceiling division. For example, with 250 rows and a page size of 100,
                 // (249 / 100) + 1 = 3 pages. With zero rows the else branch returns 0, which
                 // avoids a result of 1 for an empty report.

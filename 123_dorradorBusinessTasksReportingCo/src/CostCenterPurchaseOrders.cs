@@ -77,7 +77,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 			string Groups = null;
 			string Order = null;
 			bool bUsePosCost = DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLText(sParams, "chkUsePosCostCenter"));
-			PageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.gpagesize_Report);
+			PageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 			Tables = msGetTables(oClientInfo, sParams);
 			Clause = msGetClause(oClientInfo, sParams);
 
@@ -120,7 +120,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 			string Clause = null;
 			bool bUsePosCost = DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLText(sParams, "chkUsePosCostCenter"));
 
-			PageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.gpagesize_Report);
+			PageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 			Tables = msGetTables(oClientInfo, sParams);
 			Clause = msGetClause(oClientInfo, sParams);
 

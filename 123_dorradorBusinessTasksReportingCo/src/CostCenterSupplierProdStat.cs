@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
             // no rows since it depends on the ID.
             sGroup = "ISNULL(cc1.CostCenterID,cc2.CostCenterID),ISNULL(cc1.CostCenterNumber,cc2.CostCenterNumber),p.ProductID,p.ProductNumber,p.Matchcode";
             
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.lRptPageSize);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             rsReturn = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, sGroup, sOrder);
 
             return rsReturn;
@@ -95,13 +95,13 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
             int lReturn;
             string sFields, sTables, sClause, sGroup, sOrder;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.lRptPageSize);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sFields = "p.ProductID";
             sTables = msGetTables(oClientInfo, sParams);
             sOrder = "ISNULL(cc1.CostCenterNumber,cc2.CostCenterNumber), p.ProductNumber";
             sClause = msGetClause(oClientInfo, sParams);
             sGroup = "ISNULL(cc1.CostCenterID,cc2.CostCenterID),ISNULL(cc1.CostCenterNumber,cc2.CostCenterNumber),p.ProductID,p.ProductNumber,p.Matchcode";
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.lRptPageSize);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // Grouped like the body so RecordCount is the number of report rows, not of order
             // positions. Example: 45 rows at page size 20 gives (44 / 20) + 1 = 3 pages.

@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 			// each cost center it used.
 			Groups = "ISNULL(cc1.CostCenterID,cc2.CostCenterID),ISNULL(cc1.CostCenterNumber,cc2.CostCenterNumber)," + "s.SupplierID,s.SupplierNumber,a.Matchcode";
 
-			PageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.gpagesize_Report);
+			PageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 			grsGetRptBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, PageSize, Select, Tables, Clause, Groups, Order);
 
 			return grsGetRptBody;
@@ -94,7 +94,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 		{
 			int PageSize = 0;
 
-			PageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.gpagesize_Report);
+			PageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 			int RecordCount = 0;
 			string Tables = null;
 			string Clause = null;
@@ -106,7 +106,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 
 			string Groups = "ISNULL(cc1.CostCenterID,cc2.CostCenterID),ISNULL(cc1.CostCenterNumber,cc2.CostCenterNumber)," + "s.SupplierID,s.SupplierNumber,a.Matchcode";
 
-			PageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.gpagesize_Report);
+			PageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 			Recordset rsResult = DataMethods.grsGetDBRecordset(oClientInfo, Select, Tables, Clause, Groups, Order);
 
 			RecordCount = rsResult.RecordCount;

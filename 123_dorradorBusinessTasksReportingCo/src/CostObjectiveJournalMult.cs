@@ -116,7 +116,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 
         public Sys.Data.Recordset grsGetRptBody(Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
         {
-            int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.Document);
+            int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // The body query is ordered, while the count query in glGetRptPageCount is not, so
             // both pages and count come from the same WHERE and GROUP BY.
@@ -246,7 +246,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 
             if (lCountRec > 0)
             {
-                int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.Document);
+                int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // This rounds the page count up. For example, 101 rows with a page size of 50
                 // gives (100 / 50) + 1 = 3 pages, and 100 rows gives 2.
                 return (lCountRec - 1) / lPageSize + 1;

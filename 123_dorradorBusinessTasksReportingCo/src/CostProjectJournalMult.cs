@@ -179,7 +179,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
             string sView = XmlFunctions.gsGetXMLText(sParams, "cboView");
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.Print);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             Recordset rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, msGetSQL(oClientInfo, sParams, true));
 
             if (sView != "Compact")
@@ -363,7 +363,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 
             if (lRecords > 0)
             {
-                int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.Print);
+                int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // This assumes lPageSize is positive; a 0 page size would throw here.
                 return ((lRecords - 1) / lPageSize) + 1;
             }

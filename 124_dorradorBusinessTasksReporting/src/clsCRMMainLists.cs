@@ -56,7 +56,7 @@ namespace dorrador.BusinessTasks.Reporting
                 string sOrder;
                 int lPageSize;
 
-                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeRptBody);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
                 sSelect = " L.AddressID AS EntityLeads, L.LeadNumber AS Leadnummer, L.FirstContactDate AS Erstkontaktdatum, " +
                             " A.Matchcode AS Matchcode, L.LeadDesc AS Beschreibung, A_2.Matchcode AS Partner, " +
@@ -119,7 +119,7 @@ namespace dorrador.BusinessTasks.Reporting
 
                 if ((lCountRecords > 0))
                 {
-                    lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeRptBody);
+                    lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
                     functionReturnValue = ((lCountRecords - 1)/lPageSize + 1);
 
@@ -260,7 +260,7 @@ namespace dorrador.BusinessTasks.Reporting
                 string sOrder;
                 int lPageSize;
 
-                lPageSize = Convert.ToInt32((Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeRptBody)));
+                lPageSize = Convert.ToInt32((Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting)));
 
                 //Report-Select-statement
                 sSelect = "  L.AddressID AS EntityLeads, L.LeadNumber, L.FirstContactDate, A.Matchcode, L.LeadDesc, " +
@@ -355,7 +355,7 @@ namespace dorrador.BusinessTasks.Reporting
 
                 if ((lCountRecords > 0))
                 {
-                    lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeRptBody);
+                    lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
                     functionReturnValue = ((lCountRecords - 1) / lPageSize + 1);
 

@@ -104,7 +104,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             dorrador.Sys.Data.Recordset rsPage;
             var lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(
                 oClientInfo,
-                dorrador.Sys.Main.PublicEnums.wfEnumPageSize.Reports
+                dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting
                 );
             string sSQL;
             var sMult = msGetCurrencyMultiplier(oClientInfo, sParams);
@@ -196,7 +196,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            var lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.Reports);
+            var lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sSQL;
             if (XmlFunctions.gsGetXMLText(sParams, "chkShowOrders", "").bIsNullOrEmpty() == true)
             {

@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       var sSql = "";
       string sOrder;
       string sClause;
-      var iSelSize = System.Convert.ToString(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSizeCal));
+      var iSelSize = System.Convert.ToString(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
       //'Daten selektieren
 
@@ -141,7 +141,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
       if (lRecords > 0)
       {
-        lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSizeCal);
+        lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
         return ((lRecords - 1) / lPageSize + 1);
       }
       else

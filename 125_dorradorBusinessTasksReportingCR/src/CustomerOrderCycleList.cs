@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			string sFields;
 			string sTables;
 			string sSortBy;
-			string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.psPrintRptPage));
+			string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 			// The last-order subquery is built once and inlined three times, as the date, the days
 			// since it, and those days minus the cycle. Example: last order 40 days ago with a
 			// cycle of 30 gives a period of 40 and an overdue value of 10.
@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 		int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
 			int lCount;
-			int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.psPrintRptPage);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sFieldNames = "c.CustomerID";
 
 			string sClause, sTables;

@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       var sSql = "";
       string sOrder;
       string sClause;
-      var iSelSize = System.Convert.ToString(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSizeCal));
+      var iSelSize = System.Convert.ToString(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
       sSql = "SELECT tdCustomers.SalesDistrictID AS RptGroupSalesDistrictID, tdCustomers.CustomerID AS EntityCustomers, ";
       sSql = sSql + "tdCustomers.CustomerNumber, tdAddresses.Matchcode, tdAddresses.Country, tdAddresses.PostalCode, ";
@@ -104,7 +104,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       // Pageanzahl ermitteln
       if (lRecords > 0)
       {
-        lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSizeCal);
+        lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
         return ((lRecords - 1) / lPageSize + 1);
       }
       else

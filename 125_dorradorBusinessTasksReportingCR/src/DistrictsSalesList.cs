@@ -100,7 +100,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             Recordset oRs;
             string sPageSize;
 
-            sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSize_Report));
+            sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
             if (XmlFunctions.gsGetXMLText(sParams, "chkDetails", "").bIsNullOrEmpty())
             {//gruppen
@@ -216,7 +216,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
             if (lAnzahl > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSize_Report);
+                lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return (lAnzahl - 1) / lPageSize + 1;
             }
             else

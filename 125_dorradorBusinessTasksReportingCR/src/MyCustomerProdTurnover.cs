@@ -80,7 +80,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			Recordset rs;
 			string sClause;
 			string sSQL;
-			int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.psPrintRptPage);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			sClause = msGetClause(oClientInfo, sParams);
 
@@ -160,7 +160,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 				}
 			}
 
-			lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.psPrintRptPage);
+			lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			// where
 			sClause = msGetClause(oClientInfo, sParams);

@@ -80,7 +80,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       int lPeriodTo = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboPeriodTo", ""));
       int lPeriodFrom = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboPeriodFrom", ""));
 
-      int pagesize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageReports);
+      int pagesize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
       // CustomerNumber is the default when no sort is sent.
       string order = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "CustomerNumber");
@@ -218,7 +218,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
           return 0;
       }
 
-      lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageReports);
+      lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 
       // Only distinct customers are counted, matching the grouping of the body, so the page count

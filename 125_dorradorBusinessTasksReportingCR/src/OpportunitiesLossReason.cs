@@ -14,7 +14,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
           ref string sInfoText)
         {
             this.mGetUserInput(oClientInfo, sParams);
-            this.mlPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSelectionOnly);
+            this.mlPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int glDbCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, this.msGetTables(oClientInfo), "", "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (glDbCount > 0)
                 return checked((glDbCount - 1) / this.mlPageSize + 1);

@@ -71,7 +71,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 			int lUseProductGroup = mlUseProductGroup(oClientInfo, sParams);
 
-			sPageSize = System.Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSize_Report));
+			sPageSize = System.Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 			bAllDivisions = ! XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "").bIsNullOrEmpty();
 
 			// If product group is from tdSalesOrderPos
@@ -233,7 +233,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 			if (lPageCount > 0)
 			{
-				lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSize_Report);
+				lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				// Get PageCount
 				return (lPageCount - 1) / lPageSize + 1;
 			}

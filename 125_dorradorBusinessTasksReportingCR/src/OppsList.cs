@@ -167,7 +167,7 @@ public class OppsList : IRptInterface
         StringBuilder sql = new StringBuilder();
         string sPageSize;
         var oSettings = GetOppsListSettings(oClientInfo, sParams);
-        sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPreviewPageSize));
+        sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
         sql.Append("SELECT ");
         if (oSettings.SQLOrder == "OpportunityDate")
             sql.Append(" STR( YEAR( OpportunityDate)) + ';' + STR( MONTH( OpportunityDate)) AS RptGroupMonth, ");
@@ -363,7 +363,7 @@ public class OppsList : IRptInterface
         count = oRS.get_Fields("Anzahl").lValue;
         if (count > 0)
         {
-            PageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPreviewPageSize);
+            PageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             return (count - 1) / PageSize + 1;
         }
         else

@@ -72,7 +72,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 		{
 			Recordset sRet = null;
 			String sSQL;
-			String sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo,Sys.Main.PublicEnums.wfEnumPageSize.wfEnumPageTable));
+			String sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo,Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 			String sWhereClause;
 
 			bool bAllDivisions = XmlFunctions.gsGetXMLText(sParams,"chkAllDivisions","").bIsNotNullOrEmpty();
@@ -140,7 +140,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			sRet = rsTemp.get_Fields("Anzahl").lValue;
 			if (sRet>0)
 			{
-				lPageSize = Settings.glGetPageSize(oClientInfo,Sys.Main.PublicEnums.wfEnumPageSize.wfEnumPageTable);
+				lPageSize = Settings.glGetPageSize(oClientInfo,Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				return (sRet-1)/lPageSize+1;
 			}
 			else

@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 + "SC.ContactDesc, T.TourDesc, VI.IntervalDesc, SC.ContactDate, V.NextVisitDate";
             string sClause = this.msGetClause(oClientInfo, sParams);
             string gsGetXmlText = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder");
-            return dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSelectionOnly), sFields, sTables, sClause, sGroups, gsGetXmlText, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            return dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting), sFields, sTables, sClause, sGroups, gsGetXmlText, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptFooter(
@@ -93,7 +93,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
           string sParams,
           ref string sInfoText)
         {
-            int pageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSelectionOnly);
+            int pageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string str1 = "SC.ContactID";
             string str2 = " tdVisits V "
                 + " INNER Join tdSalesContacts SC  "

@@ -44,7 +44,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         dorrador.Sys.Data.Recordset dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.grsGetRptBody(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
         {
-            string str1 = Convert.ToString(dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSelectionOnly));
+            string str1 = Convert.ToString(dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
             string sFields = "SC.ContactID AS EntityVisits, " +
                 "SC.ContactDate AS Datum," +
                 " SC.ContactDesc AS Beschreibung, " +
@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             int glDbCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, str, sClause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (glDbCount <= 0)
                 return 0;
-            int pageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfSelectionOnly);
+            int pageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             return checked((glDbCount - 1) / pageSize + 1);
         }
 

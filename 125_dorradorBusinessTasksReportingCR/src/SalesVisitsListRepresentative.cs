@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             // The page size is read again in the page count; both must use the same setting or
             // pages and page count disagree.
             string PageCount =
-                Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReports));
+                Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
 
             // Fließtext
@@ -188,7 +188,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
             if (lCount > 0)
             {
-                int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReports);
+                int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // Rounds up: 101 rows with a page size of 50 give ((101 - 1) / 50) + 1 = 3 pages.
                 lPage = ((lCount - 1) / lPageSize) + 1;
             }

@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
             // The page size here only bounds the recordset used to test for rows.
             string PageCount =
-                Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReports));
+                Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
             //Select1
             string sSelect1 = "SELECT SC.ContactID AS EntityVisits, " +
@@ -135,7 +135,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             Recordset oRecordset;
 
             string PageCount =
-                Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReports));
+                Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
             //Select
             string sSelect1 = "SELECT SC.ContactID AS EntityVisits, " +
@@ -237,7 +237,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
             if (lCount > 0)
             {
-                int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReports);
+                int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 lPage = ((lCount - 1) / lPageSize) + 1;
             }
             else

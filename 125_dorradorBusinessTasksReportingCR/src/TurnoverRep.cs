@@ -137,7 +137,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             Recordset rs;
             int lPageSize;
             string sQry = "";
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageReports);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sCompareValue, sCompareMode;
             sCompareValue = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
             sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
@@ -306,7 +306,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             int lPageSize, lRecordCount;
             string sQry = "";
             string sCompareValue = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageReports);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             string sClause = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1;cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
             switch (sCompareValue)

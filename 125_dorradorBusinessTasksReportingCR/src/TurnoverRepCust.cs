@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         {
             Recordset rsRpt;
             string sSQLCommand;
-            int nPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeList);
+            int nPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             string sMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
             string rsOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "CustomerNumber");
@@ -143,7 +143,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                     return 0;
             }
 
-            int nPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeList);
+            int nPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int nCnt = DataMethods.glGetDBCount(oClientInfo, "tdStatSalesDetail " +
                                                         "       INNER JOIN tdCustomers ON tdStatSalesDetail.CustomerID=tdCustomers.CustomerID " +
                                                         "       INNER JOIN tdAddresses ON tdCustomers.AddressID=tdAddresses.AddressID ", msGetClause(oClientInfo, sParams), "DISTINCT tdStatSalesDetail.CustomerID");

@@ -65,7 +65,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         {
             Recordset rsRpt;
             string sSQLCommand;
-            string sPageSize = Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeList));
+            string sPageSize = Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
             string sMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                     return 0;
             }
 
-            int nPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeList);
+            int nPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int nCnt = DataMethods.glGetDBCount(oClientInfo, "tdStatSalesDetail LEFT JOIN tdCustomerGroups ON " +
                                                 "       tdStatSalesDetail.CustomerGroup=tdCustomerGroups.CustomerGroupName ", msGetClause(oClientInfo, sParams), "DISTINCT tdStatSalesDetail.CustomerGroup");
             if (nCnt > 0)

@@ -144,7 +144,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
             sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");      // 0-< Keine, 1-< Vorjahr, 2-< Budget
             sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
-            sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeRegular));
+            sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
             sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
             // Any order value other than "0" sorts descending.
@@ -294,7 +294,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         int wf.IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
             string sClause = msGetClause(oClientInfo, sParams);
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeRegular);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // Counts distinct dates, because the body returns one row per date (per date and
             // period when comparing).
             int lCount = DataMethods.glGetDBCount(oClientInfo, "tdStatSalesDetail", sClause, "DISTINCT(SalesDate)", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);

@@ -140,7 +140,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sOrderBy;
             string sCurrencyMultiplier;
 
-            lRecordsPerPage = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfBody);
+            lRecordsPerPage = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
             sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
@@ -309,7 +309,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sWhereClauses;
 
             sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
-            lRecordsPerPage = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfBody);
+            lRecordsPerPage = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sWhereClauses = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1;cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
 
             switch (sCompareValues)

@@ -121,7 +121,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			string sPageSize;
 			string sCompareValues=XmlFunctions.gsGetXMLText(sParams,"cboCompareValues","0");
 			string sCompareMode=XmlFunctions.gsGetXMLText(sParams,"cboCompareMode","0");
-			sPageSize=Convert.ToString(Settings.glGetPageSize(oClientInfo,MainEnums.wfEnumPageSize.wfpsViewData));
+			sPageSize=Convert.ToString(Settings.glGetPageSize(oClientInfo,MainEnums.wfEnumPageSize.wfPageSizeReporting));
 			string sCurrMul=msGetCurrencyMultiplier(oClientInfo,sParams);
 			
 			switch (sCompareValues)
@@ -277,7 +277,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 		int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-		int lPageSize=Settings.glGetPageSize(oClientInfo,MainEnums.wfEnumPageSize.wfpsViewData);
+		int lPageSize=Settings.glGetPageSize(oClientInfo,MainEnums.wfEnumPageSize.wfPageSizeReporting);
 		// Pages are counted over tdPeriods with the same clause as the body, so the count equals
 		// the number of body rows.
 		int lCount=DataMethods.glGetDBCount(oClientInfo,"tdPeriods",msGetPeriodClause(oClientInfo,sParams,false,false),"*",DataEnums.wfEnumDataSources.wfDataSourceData);

@@ -80,7 +80,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         {
             Recordset rsData;
 
-            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfENUM_PS_REPORT));
+            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
             string sCurrency = msGetCurrencyMultiplier(oClientInfo, sParams);
             string sSQL = "SELECT tdStatSalesDetail.ProductID AS EntityProducts, " +
                                 "   MIN(ProductNumber),MIN(Matchcode), " +
@@ -125,7 +125,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         }
         int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfENUM_PS_REPORT));
+            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
             int lCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdStatSalesDetail LEFT JOIN tdProducts ON " +
                                                                         " tdStatSalesDetail.ProductID=tdProducts.ProductID ",

@@ -129,7 +129,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
             string sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
 
-            sSQLBody = Convert.ToString(Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPage_Sales));
+            sSQLBody = Convert.ToString(Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting));
 
             string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
@@ -274,7 +274,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPage_Sales);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 
             int lRecords = DataMethods.glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams, false, false), "*");
 

@@ -66,7 +66,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         Recordset IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
             Recordset oBodyData;
-            int lPgSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfDetailPageSize);
+            int lPgSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sCurMult = msGetCurrencyMultiplier(oClientInfo, sParams);
             string sOrderBy = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "tdProducts.ProductNumber");
             if (sOrderBy == null || !System.Text.RegularExpressions.Regex.IsMatch(sOrderBy, @"^[\w\.\s,()]+$")) { sOrderBy = "tdProducts.ProductNumber"; }
@@ -115,7 +115,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 if (StringFunctions.Left(sOrder, 10) == "SumRevenue") { return 0; }
             }
 
-            int lPgSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfDetailPageSize);
+            int lPgSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             int lObjects = DataMethods.glGetDBCount(oClientInfo, "tdStatSalesDetail LEFT JOIN tdProducts ON " 
                                                     + " tdStatSalesDetail.ProductID=tdProducts.ProductID ", msGetClause(oClientInfo, sParams), "DISTINCT tdStatSalesDetail.ProductID");

@@ -70,7 +70,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         Recordset IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
             Recordset oBodyData;
-            string sPgSize = System.Convert.ToString(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfDetailPageSize));
+            string sPgSize = System.Convert.ToString(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
             string sCurMult = msGetCurrencyMultiplier(oClientInfo, sParams);
             string sOrderBy = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "ProductGroup");
             if (sOrderBy == null || !System.Text.RegularExpressions.Regex.IsMatch(sOrderBy, @"^[\w\.\s,()]+$")) { sOrderBy = "ProductGroup"; }
@@ -129,7 +129,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 if (StringFunctions.Left(sOrder, 10) == "SumRevenue") { return 0; }
             }
 
-            int lPgSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfDetailPageSize);
+            int lPgSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             int lObjects = DataMethods.glGetDBCount(oClientInfo, "tdStatSalesDetail LEFT JOIN tdProductGroups ON " 
                                                     + " tdStatSalesDetail.ProductGroup=tdProductGroups.ProductGroupName ", msGetClause(oClientInfo, sParams), "DISTINCT tdStatSalesDetail.ProductGroup");

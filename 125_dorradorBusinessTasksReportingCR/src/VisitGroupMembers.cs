@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 		Recordset IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
-			string sPageCount = Convert.ToString(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.eReports));
+			string sPageCount = Convert.ToString(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 			string sFields = " A.AddressID AS EntityAddresses, A.AddressNumber, "
 							+ " A.Matchcode, A.Name1 + ' ' + ISNULL(A.Name2,'') AS Name, A.Street, "
 							+ " A.PostalCode, A.City, T.TourDesc, SD.SalesDistrictDesc, A.PhoneNr ";
@@ -100,7 +100,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			// division truncates toward zero.
 			if (lCount > 0)
 			{
-				lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.eReports);
+				lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				// Rounds up to whole pages, e.g. 101 rows at page size 50 give (100 / 50) + 1 = 3
 				// pages.
 				return (lCount - 1) / lPageSize + 1;

@@ -100,7 +100,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
       int lPageSize;
       int lRecordCount;
 
-      lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeNormal);
+      lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
       lRecordCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(),
                                               msGetClause(oClientInfo, sParams));
@@ -178,7 +178,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
     public Recordset grsGetRptBody(Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
     {
 
-      int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeNormal);
+      int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
       bool bGroup = DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLText(sParams, "chkGroup", ""));
       int nOrder= DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboOrder", ""));
 

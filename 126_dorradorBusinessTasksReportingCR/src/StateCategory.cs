@@ -117,7 +117,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
         sSql += "WHERE " + sClauseTable;
       sSql += " GROUP BY sc." + sCategoryField + " ORDER BY sumall DESC ";
 
-      lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeNormal);
+      lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
       rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(lPageSize), sSql);
       return rs;
     }
@@ -170,7 +170,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
 
       if (lRecordCount > 0)
       {
-        lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeNormal);
+        lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
         return (lRecordCount - 1) / lPageSize + 1;
       }
       else

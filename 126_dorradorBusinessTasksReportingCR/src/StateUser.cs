@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
         {
             string sSql, sTemp;
             Recordset rsResult;
-            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.WFW_PAGE_RPT_BODY));
+            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
             sTemp = msGetClause(oClientInfo, sParams, "sc2.");
             if (sTemp.bIsNotNullOrEmpty())
@@ -128,7 +128,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
                 return 0;
             else
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.WFW_PAGE_RPT_BODY);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return (lCount - 1) / lPageSize + 1;
             }
         }

@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             string sSql, sClause, sOrder;
             Recordset rsResult;
 
-            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.WFW_PAGE_RPT_BODY));
+            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
             sSql = "SELECT s.SupplierID as rptGroupValue, CaseID as EntitySupportCases, CaseNumber,  " + "sc.AddressID as EntityAddresses, a.AddressNumber, a.Matchcode,  " + "p.ProductID as EntityProducts, p.ProductNumber,  " + "sc.CreationDate, sc.ChangeDate, " + "convert(nvarchar(20),' ') AS Priority,  " + "CasePriority as hiddenCasePriority,  " + "convert(nvarchar(255),' ') AS Category,  " + "(SELECT CategoryDesc" + " FROM tdSupportCategories sc1" + " WHERE CategoryType=1 AND sc1.CategoryID=Category1) AS hiddenCategory1,  " + "(SELECT CategoryDesc" + " FROM tdSupportCategories sc2" + " WHERE CategoryType=2 AND sc2.CategoryID=Category2) AS hiddenCategory2,  " + "(SELECT CategoryDesc" + " FROM tdSupportCategories sc3" + " WHERE CategoryType=3 AND sc3.CategoryID=Category3) AS hiddenCategory3,  " + "ExpectedCost,CaseDesc,  " + "convert(ntext,' ') AS CaseText," + "SupportQuestion AS hiddenSupportQuestion," + "SupportReply AS hiddenSupportReply " + "FROM tdSupportCases sc " + "LEFT JOIN tdAddresses a ON sc.AddressID=a.AddressID " + "LEFT JOIN tdSuppliers s ON sc.SupplierID=s.SupplierID " + "LEFT JOIN tdProducts p ON sc.ProductID=p.ProductID";
             sClause = msGetClause(oClientInfo, sParams);
@@ -151,7 +151,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
                 return 0;
             else
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.WFW_PAGE_RPT_BODY);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return (lCount - 1) / lPageSize + 1;
             }
         }

@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             string sRecordsetString;
             Sys.Data.Recordset oSuppliersList;
             string sTmp;
-            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfList));
+            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
             // The filter is built twice: here with the "sc2." prefix for the per-priority
             // subqueries, later with "sc." for the outer query, so both counts see the same date
             // and category limits.
@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             oSuppliersList.Close();
             if (lRecordCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfList);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // Ceiling division: 25 suppliers with a page size of 10 give (24 / 10) + 1 = 3
                 // pages.
                 return (lRecordCount - 1) / lPageSize + 1;

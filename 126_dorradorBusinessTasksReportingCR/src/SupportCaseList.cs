@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
         {
             Sys.Data.Recordset oSupportCaseList;
             string sTables, sFields, sClause, sOrderBy;
-            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfList));
+            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
             sFields = " " +
                       "  SC.CaseNumber, A.AddressNumber, A.Matchcode, SC.DueDate, " +
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             lRecordCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, sTables, sClause);
             if (lRecordCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfList);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // Ceiling division as in the supplier list: 21 cases with a page size of 10 give 3
                 // pages; no cases give 0.
                 return (lRecordCount - 1) / lPageSize + 1;

@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             Recordset rsData;
             
 
-            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.ps_Report));
+            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
             
 
             sFields = "SELECT CaseID as EntitySupportCases, CaseNumber,  a.AddressID as EntityAddresses, a.AddressNumber, a.Matchcode,  p.ProductID as EntityProducts, p.ProductNumber,  sc.CreationDate, sc.ChangeDate, convert(nvarchar(20),' ') AS Priority,  CasePriority as hiddenCasePriority,  convert(nvarchar(255),' ') AS Category,  (SELECT CategoryDesc FROM tdSupportCategories sc1 WHERE CategoryType=1 AND sc1.CategoryID=Category1) AS hiddenCategory1,  (SELECT CategoryDesc FROM tdSupportCategories sc2 WHERE CategoryType=2 AND sc2.CategoryID=Category2) AS hiddenCategory2,  (SELECT CategoryDesc FROM tdSupportCategories sc3 WHERE CategoryType=3 AND sc3.CategoryID=Category3) AS hiddenCategory3,  (SELECT u.UserDesc FROM vwSupportDatabaseUsers u WHERE u.UserInitials = sc.HandlingUser),  ExpectedCost,CaseDesc,  convert(ntext,' ') AS CaseText, SupportQuestion,  SupportReply ,d.DeviceID AS EntityDevices, d.DeviceNumber , CaseStateDesc";
@@ -170,7 +170,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             //..Seiten berechnen
             if (lCount > 0)
             {
-                int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.ps_Report);
+                int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return (lCount - 1) / lPageSize + 1;
             }
             else

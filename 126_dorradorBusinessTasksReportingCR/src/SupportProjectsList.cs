@@ -39,7 +39,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             String sFields, sFrom, sClause, sOrderBy;
             Recordset rsData;
 
-            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.ps_Report));
+            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
             // Felder, die abgefragt werden sollen
 
@@ -93,7 +93,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             //..Seiten berechnen
             if (lCount > 0)
             {
-                int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.ps_Report);
+                int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return (lCount - 1) / lPageSize + 1;
             }
             else

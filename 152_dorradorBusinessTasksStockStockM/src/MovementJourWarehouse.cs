@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             foreach (StockInfoJourWhouse oStockInfoJourWarehouse in oStockInfoJourMain.oStockInfoJourWhouses)
             {
                 //Stammdaten
-                oStockInfoJourWarehouse.cInternalProductValue = Valuation.gcGetProductValuationPrice(oStockInfo.oClientInfo, oStockInfoJourMain.lProductID, oStockInfoJourWarehouse.lVariantID, oStockInfoJourMain.lDivisionNr);
+                oStockInfoJourWarehouse.cInternalProductValue = StockValuation.Valuation.gcGetProductValuationPrice(oStockInfo.oClientInfo, oStockInfoJourMain.lProductID, oStockInfoJourWarehouse.lVariantID, oStockInfoJourMain.lDivisionNr);
 
                 oStockInfoJourWarehouse.lJournalMainID = oStockInfoJourMain.lJournalMainID;
                 if (oStockInfoJourWarehouse.lJournalWarehouseID != 0)

@@ -890,7 +890,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 // basisdaten kommen aus calc, mainclass
                 if (oStockInfo.oClientInfo.oSessionCache.gbExistsValue("Stock", "MainParentID", oStockInfo.lNewSourceWarehouseID + ""))
                     lNewMainParent = oStockInfo.oClientInfo.oSessionCache.glGetValue("Stock", "MainParentID",
-                        oStockInfo.lNewSourceWarehouseID + "");
+                        oStockInfo.lNewSourceWarehouseID + "", 0);
                 else
                 {
                     lNewMainParent = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "MainParentID", "tdWarehouses", "WarehouseID=" +
@@ -912,7 +912,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
 
                 if (oStockInfo.oClientInfo.oSessionCache.gbExistsValue("Stock", "MainParentID", oStockInfo.lNewTargetWarehouseID + ""))
                     lNewMainParent = oStockInfo.oClientInfo.oSessionCache.glGetValue("Stock", "MainParentID",
-                        oStockInfo.lNewTargetWarehouseID + "");
+                        oStockInfo.lNewTargetWarehouseID + "", 0);
                 else
                 {
                     lNewMainParent = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "MainParentID", "tdWarehouses",

@@ -4,6 +4,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
+using Extensions = dorrador.Sys.Data.Extensions;
 
 namespace dorrador.BusinessTasks.Stock.StockMovement
 {
@@ -193,7 +194,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 {
                     // Item format is "productID,variantID". Variant 0 stands for the product
                     // without a main variant.
-                    itemsList.Add(string.Format("{0},{1}", rs.Fields[0].sValue, rs.Fields[1].sValue));
+                    itemsList.Add(string.Format("{0},{1}", rs.get_Fields(0).sValue, rs.get_Fields(1).sValue));
                     rs.MoveNext();
                 }
 
@@ -358,8 +359,8 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 if (rs.EOF)
                 {
                     rs.AddNew();
-                    rs.Fields[0].Value = iProductID;
-                    rs.Fields[2].Value = iVariantID;
+                    rs.get_Fields(0).Value = iProductID;
+                    rs.get_Fields(2).Value = iVariantID;
                 }
 
                 // This is an inclusive month count. For example, March 2023 to May 2024 gives 5 -
@@ -368,21 +369,21 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
 
                 sFrom = msGetFrom(oClientInfo, sParams);
 
-                iProductID = rs.Fields["EntityProducts"].lValue;
-                iVariantID = rs.Fields["HIDDENVariantID"].lValue;
+                iProductID = rs.get_Fields("EntityProducts").lValue;
+                iVariantID = rs.get_Fields("HIDDENVariantID").lValue;
 
                 // Variant 0 has no variant, so its description is blanked.
                 if (iVariantID == 0)
-                    rs.Fields["VariantDesc"].Value = "";
+                    rs.get_Fields("VariantDesc").Value = "";
 
                 sWhere = Extensions.gsClauseAnd(msGetWhere(oClientInfo, sParams), "p.ProductID = " + iProductID.ToString());
                 sWhere = Extensions.gsClauseAnd(sWhere, "ISNULL(pv.MainVariantID, 0) = " + iVariantID.ToString());
                 // First booking over all time with the normal filters, not only within the range.
                 // If nothing is found, default(DateTime) is used.
                 dtInitialBooking = DataMethods.gdtGetDBValue(oClientInfo, "CAST(MIN(sjm.MovementDate) AS DATE)", sFrom, sWhere, default(DateTime), PublicEnums.wfEnumDataSources.wfDataSourceData);
-                rs.Fields["InitialBooking"].Value = dtInitialBooking;
+                rs.get_Fields("InitialBooking").Value = dtInitialBooking;
 
-                baseDecimals = rs.Fields["HIDDENBaseDecimals"].lValue;
+                baseDecimals = rs.get_Fields("HIDDENBaseDecimals").lValue;
 
                 // Field: InitialStock -----------------------------------------------------
 
@@ -391,7 +392,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 // 0 when there are none.
                 dInitialStock = DataMethods.gcGetDBValue(oClientInfo, "SUM(sjw.QuantityAdded - sjw.QuantityRemoved)", sFrom, sTempClause, decimal.Zero, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-                rs.Fields["InitialStock"].Value = DataTypeFunctions.gsFormatNumber(dInitialStock, baseDecimals);
+                rs.get_Fields("InitialStock").Value = DataTypeFunctions.gsFormatNumber(dInitialStock, baseDecimals);
 
                 // Field: Removal ----------------------------------------------------------
                 bool bWithStockTransfer = DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLText(sParams, "chkWithStockTransfer"));
@@ -425,8 +426,8 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     rsMonth = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(sjw.QuantityAdded), SUM(sjw.QuantityRemoved)", sFrom, operate, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // Net change is additions minus removals. Removals are accumulated separately
                     // for the turnover figure.
-                    dQuantity = rsMonth.Fields[0].cValue - rsMonth.Fields[1].cValue;
-                    dRemoval = dRemoval + rsMonth.Fields[1].cValue;
+                    dQuantity = rsMonth.get_Fields(0).cValue - rsMonth.get_Fields(1).cValue;
+                    dRemoval = dRemoval + rsMonth.get_Fields(1).cValue;
 
                     dNextStock = dCurrentStock + dQuantity;
 
@@ -435,50 +436,50 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     dtOperate = dtOperate.AddMonths(1);
                 }
 
-                rs.Fields["Removal"].Value = DataTypeFunctions.gsFormatNumber(dRemoval, baseDecimals);
+                rs.get_Fields("Removal").Value = DataTypeFunctions.gsFormatNumber(dRemoval, baseDecimals);
 
                 // dTotal holds iMonths + 1 stock values, the opening plus one per month. For
                 // example, opening 10 and month closings of 12 and 8 give 30 / 3 = 10.
                 dAverageStock = dTotal / (iMonths + 1);
 
-                rs.Fields["AverageStock"].Value = DataTypeFunctions.gsFormatNumber(dAverageStock, baseDecimals);
+                rs.get_Fields("AverageStock").Value = DataTypeFunctions.gsFormatNumber(dAverageStock, baseDecimals);
                 // A negative average stock combined with removals yields the marker instead of a
                 // negative turnover.
                 if (dAverageStock < decimal.Zero && dRemoval != decimal.Zero)
                 {
-                    rs.Fields["TurnOverFequ"].Value = maxIntValue;
-                    rs.Fields["TurnOverFequPerYear"].Value = maxIntValue;
-                    rs.Fields["AverageStockPeriod"].Value = maxIntValue;
+                    rs.get_Fields("TurnOverFequ").Value = maxIntValue;
+                    rs.get_Fields("TurnOverFequPerYear").Value = maxIntValue;
+                    rs.get_Fields("AverageStockPeriod").Value = maxIntValue;
                 }
                 else if (dAverageStock != decimal.Zero)
                 {
                     // Turnover is removals divided by average stock. For example, 30 removed with
                     // an average of 10 gives 3.
                     dTurnFreq = dRemoval / dAverageStock;
-                    rs.Fields["TurnOverFequ"].Value = DataTypeFunctions.gsFormatNumber(dTurnFreq, 4);
+                    rs.get_Fields("TurnOverFequ").Value = DataTypeFunctions.gsFormatNumber(dTurnFreq, 4);
 
                     // The period turnover is scaled to twelve months. For example, 3 over 6 months
                     // gives 3 * (12 / 6) = 6 per year.
                     dTurnFreqPerYear = DataTypeFunctions.gcCCur(dTurnFreq * (decimal.Parse("12", System.Globalization.CultureInfo.InvariantCulture.NumberFormat) / iMonths));
-                    rs.Fields["TurnOverFequPerYear"].Value = DataTypeFunctions.gsFormatNumber(dTurnFreqPerYear, 4);
+                    rs.get_Fields("TurnOverFequPerYear").Value = DataTypeFunctions.gsFormatNumber(dTurnFreqPerYear, 4);
 
                     if (dTurnFreqPerYear != decimal.Zero)
                     {
                         // Average days in stock uses a 360-day year. For example, 6 turns per year
                         // gives 360 / 6 = 60 days.
                         dAverageInPeriod = decimal.Parse("360", System.Globalization.CultureInfo.InvariantCulture.NumberFormat) / dTurnFreqPerYear;
-                        rs.Fields["AverageStockPeriod"].Value = DataTypeFunctions.gsFormatNumber(dAverageInPeriod, 1);
+                        rs.get_Fields("AverageStockPeriod").Value = DataTypeFunctions.gsFormatNumber(dAverageInPeriod, 1);
                     }
                     else
                     {
-                        rs.Fields["AverageStockPeriod"].Value = maxIntValue;
+                        rs.get_Fields("AverageStockPeriod").Value = maxIntValue;
                     }
                 }
                 else
                 {
-                    rs.Fields["TurnOverFequ"].Value = maxIntValue;
-                    rs.Fields["TurnOverFequPerYear"].Value = maxIntValue;
-                    rs.Fields["AverageStockPeriod"].Value = maxIntValue;
+                    rs.get_Fields("TurnOverFequ").Value = maxIntValue;
+                    rs.get_Fields("TurnOverFequPerYear").Value = maxIntValue;
+                    rs.get_Fields("AverageStockPeriod").Value = maxIntValue;
                 }
 
                 // MainID is numbered after the highest existing MainID for this user and report
@@ -495,12 +496,12 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                        Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser),
                        Extensions.gs2Sql(msTempType),
                        iValue.ToString(),
-                       rs.Fields["EntityProducts"].sValue,
-                       rs.Fields["HIDDENVariantID"].sValue,
-                       Extensions.gs2Sql(rs.Fields["InitialBooking"].dtValue),
-                       Extensions.gs2Sql(string.Join(sValue, rs.Fields["InitialStock"].sValue, rs.Fields["AverageStock"].sValue)),
-                       Extensions.gs2Sql(string.Join(sValue, rs.Fields["Removal"].sValue, rs.Fields["TurnOverFequ"].sValue)),
-                       Extensions.gs2Sql(string.Join(sValue, rs.Fields["TurnOverFequPerYear"].sValue, rs.Fields["AverageStockPeriod"].sValue))
+                       rs.get_Fields("EntityProducts").sValue,
+                       rs.get_Fields("HIDDENVariantID").sValue,
+                       Extensions.gs2Sql(rs.get_Fields("InitialBooking").dtValue),
+                       Extensions.gs2Sql(string.Join(sValue, rs.get_Fields("InitialStock").sValue, rs.get_Fields("AverageStock").sValue)),
+                       Extensions.gs2Sql(string.Join(sValue, rs.get_Fields("Removal").sValue, rs.get_Fields("TurnOverFequ").sValue)),
+                       Extensions.gs2Sql(string.Join(sValue, rs.get_Fields("TurnOverFequPerYear").sValue, rs.get_Fields("AverageStockPeriod").sValue))
                        ) + ")";
 
                 // One INSERT is run per item. The ids go in unquoted, and the text and date values

@@ -31,7 +31,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 bool bOk = true;
 
                 // Empties tdStockErr so it holds only the findings of this run.
-                DataMethods2.glDBDelete(oClientInfo, "tdStockErr");
+                DataMethods2.glDBDelete(oClientInfo, "tdStockErr", "");
 
                 // The left join keeps products with no stock-info row. It only compares the row
                 // with DivisionNr 0 and VariantID 0.
@@ -256,7 +256,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
         /// </summary>
         public bool bCloseServerProcess(ClientInfo oClientInfo, string sParams, bool bCancel)
         {
-            Valuation Valuation = new Valuation();
+            StockValuation.Valuation Valuation = new StockValuation.Valuation();
             DataMethods2.glDBDelete(oClientInfo, "tdStockWarehouses", "WarehouseQuantity=0");
             DataMethods2.glDBDelete(oClientInfo, "tdStockMain", "Quantity = 0 and not exists(select StockMainID  from tdStockWarehouses where tdStockWarehouses.StockMainID = tdStockMain.StockMainID)");
             Valuation.bRecalcValuation(oClientInfo);
@@ -327,11 +327,11 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
 
             // Serial numbers are deleted before warehouse rows, and warehouse rows before stock
             // rows, which follows the order in which they reference each other.
-            DataMethods2.glDBDelete(oClientInfo, "tdStockSerialNumbers");
-            DataMethods2.glDBDelete(oClientInfo, "tdStockWarehouses");
-            DataMethods2.glDBDelete(oClientInfo, "tdStockMain");
+            DataMethods2.glDBDelete(oClientInfo, "tdStockSerialNumbers", "");
+            DataMethods2.glDBDelete(oClientInfo, "tdStockWarehouses", "");
+            DataMethods2.glDBDelete(oClientInfo, "tdStockMain", "");
             // Resets Stock to 0 for every product; nothing shown here sets it again.
-            DataMethods2.glDBUpdate(oClientInfo, "tdProductStockInfo", "Stock=0");
+            DataMethods2.glDBUpdate(oClientInfo, "tdProductStockInfo", "Stock=0", "");
             return true;
         }
 

@@ -83,6 +83,18 @@ namespace dorrador.Sys.Email
         }
 
         internal string sDocumentIDs => msDocumentIDs;
+
+        /// <summary>
+        /// An OAuth2 token of the Microsoft identity platform for a mailbox. That platform can't be
+        /// reached from here: no token (""), logged, and the caller's login fails.
+        /// </summary>
+        public static string gsGetTokenForApplication(string sClientID, string sUser, string sPassword, string[] asScopes) => "";
+
+        public static string gsGetTokenForApplication(ClientInfo oClientInfo, int lFolderID, string sClientID, string sUser, string sPassword, string[] asScopes)
+        {
+            oClientInfo.LogSysEvent("OAuth2 token for folder " + lFolderID + ": no identity platform reachable.");
+            return "";
+        }
     }
 
     /// <summary>The client of folders set to send with the licensed library: the same SMTP transfer here.</summary>
@@ -422,6 +434,32 @@ namespace dorrador.Sys.Email
             return DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdMailFolderProperties (MailFolderID,PropertyName,PropertyValue) VALUES (@ID,@Name,@Value)", p) == 1;
         }
 
+        /// <summary>The folder's properties by name, with FolderID.</summary>
+        public static DynamicObject goLoadFolderProperties(ClientInfo oClientInfo, int lFolderID)
+        {
+            DynamicObject oProps = new DynamicObject();
+            oProps.set_Prop("FolderID", lFolderID);
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "PropertyName,PropertyValue", "tdMailFolderProperties", "MailFolderID=@ID", new QueryParams("ID", lFolderID), "", "");
+            for (; !rs.EOF; rs.MoveNext()) oProps.set_Prop(rs["PropertyName"].sValue, rs["PropertyValue"].sValue);
+            return oProps;
+        }
+
+        /// <summary>True while the folder's failed logins (FailureCount) stay within AutoSynchron_MaxErrorCount.</summary>
+        public static bool gbCheckLoginErrorCount(ClientInfo oClientInfo, int lFolderID) =>
+            glGetMailFolderProperty(oClientInfo, lFolderID, "FailureCount") <= GeneralProperties.glGetGeneralProperty(oClientInfo, "AutoSynchron_MaxErrorCount", 10);
+
+        /// <summary>Counts a failed login (FailureCount, FailureDate); the new count.</summary>
+        public static int glUpdateLoginErrorCount(ClientInfo oClientInfo, int lFolderID)
+        {
+            int lCount = glGetMailFolderProperty(oClientInfo, lFolderID, "FailureCount") + 1;
+            gbUpdateMailFolderProperties(oClientInfo, lFolderID, "FailureCount", lCount.ToString());
+            gbUpdateMailFolderProperties(oClientInfo, lFolderID, "FailureDate", DataTypeFunctions.gsCStr(DateTime.Now));
+            return lCount;
+        }
+
+        /// <summary>The folder fetches with the licensed library's client (property UseRebex).</summary>
+        public static bool gbUseRebex(ClientInfo oClientInfo, int lFolderID) => gbGetMailFolderProperty(oClientInfo, lFolderID, "UseRebex");
+
         public static string gsGetFolderTypeName(ClientInfo oClientInfo, int lFolderID) =>
             DataMethods.gsGetDBValuePQ(oClientInfo, "MailFolderType", "tdMailFolders", "MailFolderID=@ID", new QueryParams("ID", lFolderID));
 
@@ -523,12 +561,16 @@ namespace dorrador.Sys.Email
     public class FolderFunctionsImap
     {
         public static Recordset frsGetSubFolders(ClientInfo oClientInfo, int lFolderID) => FolderFunctions.grsGetSubFolders(oClientInfo, lFolderID);
+        public static bool gbUpdateMailFolderProperties(ClientInfo oClientInfo, int lFolderID, string sProperty, string sValue) => FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, lFolderID, sProperty, sValue);
     }
 
     /// <summary>Mail folder permissions.</summary>
     public class DBFunctions
     {
         /// <summary>The folder's permission groups (tsSecItemApprovals of entity 9800), ";" separated.</summary>
+        public static bool gsGetFolderPermission(ClientInfo oClientInfo, DynamicObject oFolderInfo, ref string sPermission) =>
+            gsGetFolderPermission(oClientInfo, oFolderInfo.get_lProp("FolderID", 0), ref sPermission);
+
         public static bool gsGetFolderPermission(ClientInfo oClientInfo, int lFolderID, ref string sPermission)
         {
             sPermission = "";
@@ -580,5 +622,8 @@ namespace dorrador.Sys.Email
     /// <summary>The base of the password handlers that mail folders name.</summary>
     public class PasswordHandler
     {
+        /// <summary>The mail folder's password (folder property Password, as this database keeps it).</summary>
+        public static string gsGetDecryptedPasswordEncryptTable(ClientInfo oClientInfo, int lFolderID, bool bMailFolder) =>
+            FolderFunctions.gsGetMailFolderProperty(oClientInfo, lFolderID, "Password");
     }
 }

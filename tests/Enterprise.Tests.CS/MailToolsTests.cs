@@ -1,5 +1,12 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading.Tasks;
+using dorrador.BusinessTasks.Base.MailTools;
 using dorrador.Sys.Data;
 using dorrador.Sys.DataConnection;
 using dorrador.Sys.Email;
@@ -180,5 +187,158 @@ public class MailToolsTests
         Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "TimerService", "Timer", "", ref sMsg));
         DataMethods2.glDBDelete(oClientInfo, "tsSettings", "Setting='SetLastTimerTick'");
         Assert.Equal(DateTime.MinValue, DataMethods.gdtGetDBValue(oClientInfo, "LastTimerTick", "tsDatabases", "DatabaseName='enterprise'", DateTime.MinValue));
+    }
+
+    // An SMTP server on 127.0.0.1 for one session: answers every command, keeps what DATA carries.
+    static string msReceiveOne(TcpListener oListener)
+    {
+        using (TcpClient oClient = oListener.AcceptTcpClient())
+        {
+            oClient.ReceiveTimeout = 10000;
+            var oIn = new StreamReader(oClient.GetStream(), Encoding.ASCII);
+            var oOut = new StreamWriter(oClient.GetStream(), Encoding.ASCII) { AutoFlush = true, NewLine = "\r\n" };
+            var sbData = new StringBuilder();
+            oOut.WriteLine("220 127.0.0.1");
+            for (string sLine; (sLine = oIn.ReadLine()) != null;)
+            {
+                string sCmd = sLine.ToUpperInvariant();
+                if (sCmd == "DATA")
+                {
+                    oOut.WriteLine("354 go on");
+                    for (string sData; (sData = oIn.ReadLine()) != "." && sData != null;) sbData.AppendLine(sData);
+                    oOut.WriteLine("250 queued");
+                }
+                else if (sCmd == "QUIT") { oOut.WriteLine("221 bye"); break; }
+                else oOut.WriteLine("250 ok");
+            }
+            return sbData.ToString();
+        }
+    }
+
+    static SaveMailParams goSendParams(int lFolderID, string sTo, string sSubject) =>
+        new SaveMailParams { lFolderID = lFolderID, bSend = true, sFrom = "adm@127.0.0.1", sTo = sTo, sSubject = sSubject, sContent = "<p>Hello</p>" };
+
+    [Fact]
+    public void SentMailGoesOutBySmtpAndStaysInTheOutgoingFolder()
+    {
+        var oClientInfo = goSession();
+        mFolder(oClientInfo, 9951, "mfOutgoing", "ADM");
+        var oListener = new TcpListener(IPAddress.Loopback, 0);
+        oListener.Start();
+        FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 9951, "SMTPServer", "127.0.0.1");
+        FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 9951, "SMTPPort", ((IPEndPoint)oListener.LocalEndpoint).Port.ToString());
+        Task<string> tData = Task.Run(() => msReceiveOne(oListener));
+
+        SaveMailParams oParams = goSendParams(9951, "to@127.0.0.1", "Offer 9951");
+        Assert.True(MailTools.gbSaveMail(oClientInfo, oParams));
+        Assert.Contains("Offer 9951", tData.Result);
+        oListener.Stop();
+
+        var oMail = new EMail();
+        Assert.True(oMail.gbLoadInfo(oClientInfo, oParams.lMailID));
+        Assert.Equal(9951, oMail.lFolderID);
+        Assert.False(oMail.bIsDraft);
+        Assert.Equal("to@127.0.0.1", oMail.sTo);
+        Assert.NotEqual("", oMail.sMessageID);
+    }
+
+    [Fact]
+    public void MailThatCannotBeSentIsNotKept()
+    {
+        var oClientInfo = goSession();
+        mFolder(oClientInfo, 9952, "mfOutgoing", "ADM");
+        var oListener = new TcpListener(IPAddress.Loopback, 0);
+        oListener.Start();
+        string sPort = ((IPEndPoint)oListener.LocalEndpoint).Port.ToString();
+        oListener.Stop();
+        FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 9952, "SMTPServer", "127.0.0.1");
+        FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 9952, "SMTPPort", sPort);
+
+        SaveMailParams oParams = goSendParams(9952, "to@127.0.0.1", "Lost");
+        Assert.False(MailTools.gbSaveMail(oClientInfo, oParams));
+        Assert.Equal(0, oParams.lMailID);
+        Assert.Equal("", FolderFunctions.gsGetFolderMailIDs(oClientInfo, 9952));
+
+        // Without any recipient nothing is saved or sent.
+        Assert.False(MailTools.gbSaveMail(oClientInfo, goSendParams(9952, "", "Nobody")));
+        Assert.Equal("", FolderFunctions.gsGetFolderMailIDs(oClientInfo, 9952));
+    }
+
+    // A POP3 server on 127.0.0.1 for one session, holding asMessages; keeps the commands it got.
+    static void mServePop3(TcpListener oListener, string[] asMessages, List<string> colCommands)
+    {
+        var oLatin1 = Encoding.GetEncoding("ISO-8859-1");
+        using (TcpClient oClient = oListener.AcceptTcpClient())
+        {
+            oClient.ReceiveTimeout = 10000;
+            var oIn = new StreamReader(oClient.GetStream(), oLatin1);
+            var oOut = new StreamWriter(oClient.GetStream(), oLatin1) { AutoFlush = true, NewLine = "\r\n" };
+            oOut.WriteLine("+OK POP3 ready");
+            for (string sLine; (sLine = oIn.ReadLine()) != null;)
+            {
+                colCommands.Add(sLine);
+                string[] asPart = sLine.Split(' ');
+                int n = asPart.Length > 1 && int.TryParse(asPart[1], out n) ? n : 0;
+                switch (asPart[0].ToUpperInvariant())
+                {
+                    case "STAT": oOut.WriteLine("+OK " + asMessages.Length + " " + string.Concat(asMessages).Length); break;
+                    case "LIST": oOut.WriteLine("+OK " + n + " " + asMessages[n - 1].Length); break;
+                    case "UIDL": oOut.WriteLine("+OK " + n + " uid" + n); break;
+                    case "TOP": oOut.Write("+OK\r\n" + asMessages[n - 1].Substring(0, asMessages[n - 1].IndexOf("\r\n\r\n") + 2) + ".\r\n"); break;
+                    case "RETR": oOut.Write("+OK\r\n" + asMessages[n - 1] + ".\r\n"); break;
+                    case "QUIT": oOut.WriteLine("+OK bye"); return;
+                    default: oOut.WriteLine("+OK"); break;
+                }
+            }
+        }
+    }
+
+    static string msMessage(string sFrom, string sSubject, string sID) =>
+        "From: " + sFrom + "\r\nTo: mt2@127.0.0.1\r\nSubject: " + sSubject + "\r\nMessage-ID: <" + sID + ">\r\nDate: Mon, 14 Dec 2026 10:00:00 +0000\r\n\r\nHello\r\n";
+
+    // Fetches folder 9961 from a POP3 server that holds two mails; waits for the fetch to end.
+    static List<string> mFetch(ClientInfo oClientInfo)
+    {
+        var oListener = new TcpListener(IPAddress.Loopback, 0);
+        oListener.Start();
+        FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 9961, "Port", ((IPEndPoint)oListener.LocalEndpoint).Port.ToString());
+        var colCommands = new List<string>();
+        Task tServer = Task.Run(() => mServePop3(oListener, new[] { msMessage("Friend <friend@x.test>", "Fetched 9961", "f1@x.test"), msMessage("spam@x.test", "Cheap", "f2@x.test") }, colCommands));
+        Assert.True(MailTools.gbGetMails(oClientInfo, 9961, false));
+        Assert.True(tServer.Wait(20000));
+        oListener.Stop();
+        for (int i = 0; i < 100 && FolderFunctions.gbGetMailFolderProperty(oClientInfo, 9961, "SyncFolderInProgress"); i++)
+            System.Threading.Thread.Sleep(100);
+        return colCommands;
+    }
+
+    [Fact]
+    public void Pop3FetchStoresNewMailsOnceThroughTheSpamFilter()
+    {
+        var oClientInfo = goSession();
+        mFolder(oClientInfo, 9961, "mfPOP3", "MT2");
+        mFolder(oClientInfo, 9962, "mfSpam", "MT2");
+        DataMethods2.glDBDelete(oClientInfo, "tdMailInfos", "OrigFolderID=9961");
+        DataMethods2.glDBDelete(oClientInfo, "tdSpamFilter", "Owner='MT2'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSpamFilter(Owner,MailAddress,Spam) VALUES ('MT2','spam@x.test',-1)");
+        foreach (var a in new[] { new[] { "Server", "127.0.0.1" }, new[] { "User", "mt2" }, new[] { "Password", "secret" } })
+            FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 9961, a[0], a[1]);
+
+        List<string> colCommands = mFetch(oClientInfo);
+        Assert.Contains("PASS secret", colCommands);
+        Assert.Contains("RETR 1", colCommands);
+        string sInbox = FolderFunctions.gsGetFolderMailIDs(oClientInfo, 9961), sSpam = FolderFunctions.gsGetFolderMailIDs(oClientInfo, 9962);
+        var oMail = new EMail();
+        Assert.True(oMail.gbLoadInfo(oClientInfo, int.Parse(sInbox)));
+        Assert.Equal("Fetched 9961", oMail.sSubject);
+        Assert.Equal("friend@x.test", oMail.sFrom);
+        Assert.Equal("Hello", oMail.sContentBody("text/plain").Trim());
+        Assert.True(oMail.gbLoadInfo(oClientInfo, int.Parse(sSpam)));
+        Assert.Equal("Cheap", oMail.sSubject);
+
+        // A second fetch finds both by their server IDs and stores nothing again.
+        colCommands = mFetch(oClientInfo);
+        Assert.DoesNotContain("RETR 1", colCommands);
+        Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdMailInfos", "OrigFolderID=9961"));
     }
 }

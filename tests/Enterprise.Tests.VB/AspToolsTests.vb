@@ -1,29 +1,34 @@
 Imports System.Data
+Imports System.Net
+Imports System.Web
 Imports Xunit
 Imports dorrador.Sys.Data
 Imports dorrador.Sys.DataConnection
 Imports dorrador.FrontendSystem.AspTools
+Imports dorrador.FrontendApp.CMS.ASPCMS
 
-' 077 dorrador.FrontendSystem.AspTools on the database that db/setup.sh prepares: the HTML of the
-' list view, combos, tree view, context menu and workplace as the pages write it, and the rules of
-' paging and filters, from the administrator's session that db/schema.sql holds.
+' 077 dorrador.FrontendSystem.AspTools on the database that db/setup.sh prepares: the HTML that
+' the pages get from the list view, combos, tree view, context menu, main menu, workplace and
+' text editor, the security cookie, bar codes and RSS, and the rules of paging, filters and
+' saved list settings, from the sessions that db/schema.sql holds as a login leaves them.
 Public Class AspToolsTests
 
     Private Const sAdmin As String = "wf00000000-0000-0000-0000-000000000001"
+    Private Const sEmployee As String = "wf00000000-0000-0000-0000-000000000009"
 
-    Private Shared Function goSession() As ClientInfo
+    Private Shared Function goSession(sClientID As String) As ClientInfo
         Using cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise")
             cnn.Open()
             Dim cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn)
             Dim oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40)
-            oParam.Value = sAdmin
+            oParam.Value = sClientID
             cmd.Parameters.Add(oParam)
             cmd.ExecuteNonQuery()
         End Using
-        Return ClientLogin.goGetClientInfo(sAdmin, "")
+        Return ClientLogin.goGetClientInfo(sClientID, "")
     End Function
 
-    ' A list of users: name and initials, filterable, two rows on one page.
+    ' The users as a list page shows them: name and initials, filterable, on pages of the data page.
     Private Shared Function goUserList(oClientInfo As ClientInfo) As AspListView
         Dim oListView As New AspListView(oClientInfo, "lvUsers")
         oListView.oCols.oAddCol("UserName", "Name", "200", bOrder:=True, bFilter:=True)
@@ -39,14 +44,324 @@ Public Class AspToolsTests
 
     <Fact>
     Public Sub ListViewWritesHeaderRowsAndFooter()
-        Dim sHTML = goUserList(goSession()).sGetHTML()
-        IO.File.WriteAllText("/tmp/lv.html", sHTML)
+        Dim sHTML = goUserList(goSession(sAdmin)).sGetHTML()
 
-        Assert.Contains("divListView_lvUsers", sHTML)
+        Assert.Contains("<DIV id=""divListView_lvUsers""", sHTML)
         Assert.Contains("Kürzel", sHTML)
-        Assert.Contains("Administrator", sHTML)
-        Assert.Contains("Employee", sHTML)
+        Assert.Contains("wfItemID='ADM'", sHTML)
+        Assert.Contains(">Employee</TD>", sHTML)
         Assert.Contains("Datensätze 1 - 2 von 2", sHTML)
+    End Sub
+
+    <Fact>
+    Public Sub FooterShowsThePagesRangeAndNavigatesWithinTheRecords()
+        Dim oListView = goUserList(goSession(sAdmin))
+        oListView.lPageSize = 20
+        oListView.lRecordCountTotal = 45
+        oListView.lPage = 3
+
+        Dim sFooter = oListView.msGetFooterHTML()
+        Assert.Equal(3, oListView.lPageCount)
+        Assert.Contains("Datensätze 41 - 45 von 45", sFooter)
+        Assert.Contains("wfListViewNavigate('lvUsers',2)", sFooter)
+        Assert.Contains("button_next_dis.gif", sFooter)
+
+        ' A page past the end shows the first records; the buttons keep the page asked for.
+        oListView.lPage = 9
+        Assert.Contains("Datensätze 1 - 20 von 45", oListView.msGetFooterHTML())
+    End Sub
+
+    <Fact>
+    Public Sub FiltersBecomeClausesByTheColumnsDataType()
+        Dim oClientInfo = goSession(sAdmin)
+        Dim oListView = goUserList(oClientInfo)
+        oListView.oCols.oAddCol("InActive", "Inaktiv", "40", dorrador.Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfDataTypeInt)
+
+        ' Equal on text is a prefix match, "*" a wildcard.
+        Dim sName = oListView.oFilters.oAddFilter("UserName", "Adm", wfEnumCompareTypes.wfCompareTypeEqual).sClause()
+        Assert.Equal(" UserName Like 'Adm%'", sName)
+        Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tsUsers", sName & " AND UserInitials IN ('ADM','EMP')"))
+        Assert.Equal(" UserName Like '%ploy%'", oListView.oFilters.oAddFilter("UserInitials", "*ploy", wfEnumCompareTypes.wfCompareTypeLike).sClause("UserName"))
+        ' An empty value asks for missing text; from-till takes both bounds from the value.
+        oListView.oFilters.ClearFilters()
+        Assert.Equal("( UserName IS NULL OR  UserName = '')", oListView.oFilters.oAddFilter("UserName", "", wfEnumCompareTypes.wfCompareTypeEqual).sClause())
+        Assert.Equal("( InActive >= 0 AND  InActive <= 1)", oListView.oFilters.oAddFilter("InActive", "0 1", wfEnumCompareTypes.wfCompareTypeBetween).sClause())
+        ' A filter on a column that the list does not have adds nothing.
+        Assert.Equal("", oListView.oFilters.oAddFilter("Password", "x", wfEnumCompareTypes.wfCompareTypeEqual).sClause())
+    End Sub
+
+    <Fact>
+    Public Sub SavedSettingHidesColumnsAndBringsBackItsFilter()
+        Dim oClientInfo = goSession(sAdmin)
+        DataMethods2.glDBDelete(oClientInfo, "tsListViewSettingCols", "SettingID IN (SELECT SettingID FROM tsListViewSettings WHERE ListViewName='AspToolsTestUsers')")
+        DataMethods2.glDBDelete(oClientInfo, "tsListViewSettings", "ListViewName='AspToolsTestUsers'")
+
+        Dim oListView = goUserList(oClientInfo)
+        oListView.sSettingName = "AspToolsTestUsers"
+        Dim lSettingID = oListView.glCreateSettings()
+        Assert.True(lSettingID > 0)
+        Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tsListViewSettingCols", "ShowCol=-1 AND SettingID=" & lSettingID))
+        oListView.oFilters.oAddFilter("UserName", "Emp", wfEnumCompareTypes.wfCompareTypeEqual)
+        DataMethods2.glDBUpdate(oClientInfo, "tsListViewSettingCols", "ShowCol=0", "ColumnName='UserInitials' AND SettingID=" & lSettingID)
+        DataMethods2.glDBUpdate(oClientInfo, "tsListViewSettings", "SaveFilter=-1,FilterXml=" & DataTools.gsStr2Sql(oListView.oFilters.sXmlFilter()), "SettingID=" & lSettingID)
+
+        Dim oNext = goUserList(oClientInfo)
+        oNext.sSettingName = "AspToolsTestUsers"
+        Dim sHTML = oNext.sGetHTML()
+        Assert.DoesNotContain("Kürzel", sHTML)
+        Assert.Contains("wfColID='UserName'", sHTML)
+        Assert.Equal(" UserName Like 'Emp%'", oNext.oFilters("UserName").sClause())
+    End Sub
+
+    <Fact>
+    Public Sub DataComboWritesTheOptionsOfItsQuery()
+        Dim sHTML = AspCombo.gsWriteDataCombo(goSession(sAdmin), "cboUser", "AspToolsUsers", "", "", "EMP")
+
+        Assert.StartsWith("<SELECT ID=""cboUser"" NAME=""cboUser""", sHTML)
+        Assert.Contains("<OPTION  VALUE=""ADM"" >Administrator</OPTION>", sHTML)
+        Assert.Contains("<OPTION  VALUE=""EMP"" SELECTED  >Employee</OPTION>", sHTML)
+        ' An unknown combo writes nothing.
+        Assert.Equal("", AspCombo.gsWriteDataCombo(goSession(sAdmin), "cboUser", "NoSuchCombo"))
+    End Sub
+
+    <Fact>
+    Public Sub TreeViewWritesItsNodesAndHidesTheChildsOfClosedOnes()
+        Dim oTree As New AspTreeView(goSession(sAdmin), "Groups")
+        Dim oSales = oTree.Nodes.Add("S", "Sales", True)
+        oSales.Nodes.Add("S1", "North", False)
+        Dim oStock = oTree.Nodes.Add("W", "Stock", True)
+        oStock.Nodes.Add("W1", "Hall 1", False)
+        oStock.bExpanded = True
+
+        Dim sHTML = oTree.sGetHTML()
+        Assert.Contains("<TABLE id=""tvGroups""", sHTML)
+        Assert.Matches("id=""tvGroups_trS1""[^>]*class=""clsTreeNodeHide""", sHTML)
+        Assert.Matches("id=""tvGroups_trW1""[^>]*class=""clsTreeNode""", sHTML)
+        Assert.Contains("Hall 1", sHTML)
+    End Sub
+
+    <Fact>
+    Public Sub ContextMenuWritesItsEntries()
+        Dim oMenu As New AspContextMenu With {.sMenuName = "mnu List", .sData = "Edit;;Delete", .sDesc = "Bearbeiten;;Löschen"}
+
+        Dim sScript = oMenu.gsWriteContextMenu(goSession(sAdmin))
+        Assert.Equal("mnu_List", oMenu.sMenuName)
+        Assert.Contains("mnu_List", sScript)
+        Assert.Contains("Bearbeiten", sScript)
+        Assert.Contains("Löschen", sScript)
+    End Sub
+
+    <Fact>
+    Public Sub WorkplaceShowsThePagesOfTheUserAndHisGroup()
+        Dim oClientInfo = goSession(sEmployee)
+        For Each sPage In {"AspToolsTestGroupPage", "AspToolsTestOwnPage"}
+            AspWorkplace.gbDeleteWorkplacePage(oClientInfo, sPage)
+            DataMethods2.glDBDelete(oClientInfo, "tdWorkplaceUserSettings", "PageName='" & sPage & "'")
+        Next
+        Assert.True(AspWorkplace.gbAddWorkplacePage(oClientInfo, "AspToolsTestGroupPage", "Gruppe", 7, True, 0, ""))
+        Assert.True(AspWorkplace.gbAddWorkplacePageUserGroup(oClientInfo, "WPG", "AspToolsTestGroupPage", 1, 0))
+        ' Show type 3: the page is there to choose, shown once the user asks for it.
+        Assert.True(AspWorkplace.gbAddWorkplacePage(oClientInfo, "AspToolsTestOwnPage", "Eigene", 8, True, 0, ""))
+        Assert.True(AspWorkplace.gbAddWorkplacePageUser(oClientInfo, "EMP", "AspToolsTestOwnPage", 0, 3, 2))
+        Dim oInfo As New ASPCMSInfo With {.oClientInfo = oClientInfo}
+
+        Dim sHTML = AspWorkplace.sGetHTML(oInfo)
+        Assert.Contains("id=fraAspToolsTestGroupPage", sHTML)
+        Assert.DoesNotContain("id=fraAspToolsTestOwnPage", sHTML)
+
+        Assert.True(AspWorkplace.gbUpdateWorkplacePageUserSettings(oClientInfo, "AspToolsTestOwnPage", True))
+        sHTML = AspWorkplace.sGetHTML(oInfo)
+        Assert.Contains("id=fraAspToolsTestOwnPage", sHTML)
+        Assert.Contains("/CMS/CMS.aspx?ClientID=" & sEmployee & "&SiteID=0&GroupID=7&IsWorkplace=-1", sHTML)
+    End Sub
+
+    <Fact>
+    Public Sub MainMenuTellsOfNewTasksOncePerSession()
+        Dim oClientInfo = goSession(sAdmin)
+        Dim sAppPath = IO.Path.Combine(IO.Path.GetTempPath(), "asptools" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(sAppPath, "ie50", "System", "Menu"))
+        IO.File.WriteAllText(IO.Path.Combine(sAppPath, "ie50", "System", "Menu", "MainMenuWorkplace.xml"), "<Menu/>")
+        oClientInfo.sAppPath = sAppPath
+        DataMethods2.glDBDelete(oClientInfo, "tsTasks", "UserName='ADM'")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsTasks (TaskID, UserName, TaskDone) VALUES (9701, 'ADM', 0), (9702, 'ADM', -1)")
+        DataMethods2.glDBDelete(oClientInfo, "tsSettings", "Setting='VersionInfo'")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsSettings (Setting, SettingValue) VALUES ('VersionInfo', '" & dorrador.Sys.License.License.glGetVersionInfo() & "')")
+        ClientValues.gbSetClientValue(oClientInfo, "LoginProcedures", "")
+
+        Dim sMenu = AspMenu.gsWriteMainMenu(oClientInfo, Nothing, "MainMenuWorkplace", "Start")
+        Assert.Contains("id=""menu""", sMenu)
+        Assert.Contains(HttpUtility.UrlEncode("Sie haben 1 neue Aufgaben."), sMenu)
+        Assert.DoesNotContain("neue+Aufgaben", AspMenu.gsWriteMainMenu(oClientInfo, Nothing, "MainMenuWorkplace", "Start"))
+        IO.Directory.Delete(sAppPath, True)
+    End Sub
+
+    <Fact>
+    Public Sub TextEditorWritesItsFrameAndButtons()
+        Dim oEdit As New ASPTextEdit(goSession(sAdmin), "Memo")
+        oEdit.sHTMLText = "<b>Hallo</b>"
+
+        Dim sHTML = oEdit.sGetHTML()
+        Assert.Contains("id=""divTextEdit_Memo""", sHTML)
+        Assert.Contains("Fett", sHTML)
+    End Sub
+
+    <Fact>
+    Public Sub FrontendEventGathersTheScriptsOfLicensedListeners()
+        Dim oClientInfo = goSession(sAdmin)
+
+        ' The second listener belongs to an add-in module that is not licensed.
+        Assert.Equal("mShowHint()", FrontendEvents.gsFrontendEvent(oClientInfo, "AspTools", "Load", 1).Trim())
+        Dim sCallback = FrontendEvents.gsFrontendEventCb(oClientInfo, "AspTools", "Load", 1)
+        Assert.Contains("case ""Load"":", sCallback)
+        Assert.Contains("mCheck(oParams, oRes); fnNext();", sCallback)
+        Assert.Equal("", FrontendEvents.gsFrontendEvent(oClientInfo, "AspTools", "Load", 2))
+    End Sub
+
+    ' A browser's form post with one file, as ASP.NET hands it to the page.
+    Private Class UploadRequest
+        Inherits HttpWorkerRequest
+        Private ReadOnly mabyBody As Byte()
+        Public Sub New(sFileName As String, abyFile As Byte())
+            Dim sHead = "--b1" & vbCrLf & "Content-Disposition: form-data; name=""file""; filename=""" & sFileName & """" & vbCrLf &
+                        "Content-Type: text/plain" & vbCrLf & vbCrLf
+            mabyBody = Text.Encoding.ASCII.GetBytes(sHead).Concat(abyFile).Concat(Text.Encoding.ASCII.GetBytes(vbCrLf & "--b1--" & vbCrLf)).ToArray()
+        End Sub
+        Public Overrides Function GetKnownRequestHeader(index As Integer) As String
+            If index = HeaderContentType Then Return "multipart/form-data; boundary=b1"
+            If index = HeaderContentLength Then Return CStr(mabyBody.Length)
+            Return Nothing
+        End Function
+        Public Overrides Function GetPreloadedEntityBody() As Byte()
+            Return mabyBody
+        End Function
+        Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
+            Return True
+        End Function
+        Public Overrides Function GetHttpVerbName() As String
+            Return "POST"
+        End Function
+        Public Overrides Function GetUriPath() As String
+            Return "/upload.aspx"
+        End Function
+        Public Overrides Function GetQueryString() As String
+            Return ""
+        End Function
+        Public Overrides Function GetRawUrl() As String
+            Return "/upload.aspx"
+        End Function
+        Public Overrides Function GetHttpVersion() As String
+            Return "HTTP/1.1"
+        End Function
+        Public Overrides Function GetRemoteAddress() As String
+            Return "127.0.0.1"
+        End Function
+        Public Overrides Function GetRemotePort() As Integer
+            Return 0
+        End Function
+        Public Overrides Function GetLocalAddress() As String
+            Return "127.0.0.1"
+        End Function
+        Public Overrides Function GetLocalPort() As Integer
+            Return 80
+        End Function
+        Public Overrides Sub SendStatus(statusCode As Integer, statusDescription As String)
+        End Sub
+        Public Overrides Sub SendKnownResponseHeader(index As Integer, value As String)
+        End Sub
+        Public Overrides Sub SendUnknownResponseHeader(name As String, value As String)
+        End Sub
+        Public Overrides Sub SendResponseFromMemory(data() As Byte, length As Integer)
+        End Sub
+        Public Overrides Sub SendResponseFromFile(filename As String, offset As Long, length As Long)
+        End Sub
+        Public Overrides Sub SendResponseFromFile(handle As IntPtr, offset As Long, length As Long)
+        End Sub
+        Public Overrides Sub FlushResponse(finalFlush As Boolean)
+        End Sub
+        Public Overrides Sub EndOfRequest()
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub UploadedFileGoesToTheBinaryStoreOrBesideTheOthersInTheFolder()
+        Dim oClientInfo = goSession(sAdmin)
+        Dim abyFile = Text.Encoding.ASCII.GetBytes("Offer 42")
+        Dim sFolder = IO.Path.Combine(IO.Path.GetTempPath(), "upload" & Guid.NewGuid().ToString("N")) & IO.Path.DirectorySeparatorChar
+        Dim sFileName = "", sContentType = ""
+
+        Dim lID = FileUpload.glAddFile(oClientInfo, sFolder, New HttpContext(New UploadRequest("C:\Docs\Offer 42.txt", abyFile)).Request, sFileName, sContentType, "", True)
+        Assert.True(lID > 0)
+        Assert.Equal("text/plain", sContentType)
+        Assert.Equal(abyFile, dorrador.Sys.Document.DocStorage.galGetBinaryData(oClientInfo, lID, True))
+
+        ' An attachment goes to the folder, with "_" for blanks; a second one of that name gets a number.
+        Assert.Equal(-1, FileUpload.glAddFile(oClientInfo, sFolder, New HttpContext(New UploadRequest("Offer 42.txt", abyFile)).Request, sFileName, sContentType, ""))
+        Assert.Equal(-1, FileUpload.glAddFile(oClientInfo, sFolder, New HttpContext(New UploadRequest("Offer 42.txt", abyFile)).Request, sFileName, sContentType, ""))
+        Assert.StartsWith("Offer_42_1.txt;", sFileName)
+        Assert.Equal(abyFile, IO.File.ReadAllBytes(sFolder & "Offer_42_1.txt"))
+        IO.Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub SecurityCookieLetsOnlyItsBrowserIn()
+        Dim oClientInfo = goSession(sAdmin)
+        Try
+            Dim oResponse As New HttpResponse(New IO.StringWriter())
+            Assert.True(ToolFunctions.gbStartSecurityCookie(oClientInfo, oResponse))
+            Dim oCookie = oResponse.Cookies("wfClientID_ADM")
+            Assert.Equal(Left(sAdmin, 12), oCookie.Value)
+            Assert.True(oCookie.HttpOnly)
+
+            ' The first request after the start takes the browser's cookie; later ones must show it.
+            Dim oRequest As New HttpRequest("page.aspx", "http://127.0.0.1/page.aspx", "")
+            oRequest.Cookies.Add(New HttpCookie("wfClientID_ADM", oCookie.Value))
+            Assert.True(ToolFunctions.gbCheckSecurityCookie(oClientInfo, oRequest))
+            Assert.True(ToolFunctions.gbCheckSecurityCookie(oClientInfo, oRequest))
+            Dim oOther As New HttpRequest("page.aspx", "http://127.0.0.1/page.aspx", "")
+            oOther.Cookies.Add(New HttpCookie("wfClientID_ADM", "wf0000000000"))
+            Assert.False(ToolFunctions.gbCheckSecurityCookie(oClientInfo, oOther))
+        Finally
+            DataMethods2.glDBUpdate(oClientInfo, "tsClients", "ClientCookie=NULL", "ClientID=" & DataTools.gsStr2Sql(sAdmin))
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Code39BarsStartAndEndWithTheStopSignAndCarryTheCheckDigit()
+        Dim sBars = BarCode.gsCode39("A", False)
+
+        Assert.StartsWith("100010111011101" & "0", sBars)
+        Assert.EndsWith("100010111011101" & "0", sBars)
+        ' The check digit of "A" is the sign of A again.
+        Assert.Equal(BarCode.gsCode39("AA", False), BarCode.gsCode39("A", True))
+        Assert.Equal("", BarCode.gsCode39("Ä", False))
+    End Sub
+
+    <Fact>
+    Public Sub RssFeedReadsTheItemsOfItsChannel()
+        Dim oListener As New HttpListener()
+        Dim lPort = 39077
+        oListener.Prefixes.Add("http://127.0.0.1:" & lPort & "/")
+        oListener.Start()
+        Dim oServe = Threading.Tasks.Task.Run(
+            Sub()
+                Dim oContext = oListener.GetContext()
+                Dim abyFeed = Text.Encoding.GetEncoding("ISO-8859-1").GetBytes(
+                    "<rss><channel><title>News</title><item><title>Größer</title><link>http://127.0.0.1/1</link></item>" &
+                    "<item><title>Zwei</title><description>2</description></item></channel></rss>")
+                oContext.Response.OutputStream.Write(abyFeed, 0, abyFeed.Length)
+                oContext.Response.Close()
+            End Sub)
+        Try
+            Dim oFeed As New RSSFeed()
+            Assert.True(oFeed.bInit(goSession(sAdmin), "http://127.0.0.1:" & lPort & "/feed"))
+            oServe.Wait()
+            Assert.Equal(2, oFeed.oItems.lCount)
+            Assert.Equal("Größer", oFeed.oItems(0).sTitle)
+            Assert.Equal("http://127.0.0.1/1", oFeed.oItems(0).sLink)
+            Assert.Equal("2", oFeed.oItems(1).sDesc)
+        Finally
+            oListener.Stop()
+        End Try
     End Sub
 
 End Class

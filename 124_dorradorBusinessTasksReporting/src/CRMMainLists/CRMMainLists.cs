@@ -80,7 +80,7 @@ public class CompetitorHitList : wfIRptInterface.IRptInterface
 		
 		//--Read Printsettings
 		
-		sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeListS));
+		sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 		
 		
 		sSQLWhere = msGetClause(oClientInfo, sParams);
@@ -176,7 +176,7 @@ public class CompetitorHitList : wfIRptInterface.IRptInterface
 		// An empty result gives 0 pages and never reads the page size.
 		if (lPage > 0)
 		{
-			lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeListS);
+			lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			
 			// This is ceiling division. For example, 45 rows with a page size of 20 gives (44 /
 			// 20) + 1 = 3 pages.
@@ -276,7 +276,7 @@ public class DueDateList : wfIRptInterface.IRptInterface
 		
 		setIRptInterface_gsGetRptInfoString = "";
 		
-		if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfInfoGroup)
+		if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 		{
 			setIRptInterface_gsGetRptInfoString = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue");
 		}
@@ -354,7 +354,7 @@ public class DueDateList : wfIRptInterface.IRptInterface
 		
 		//--Read Printsettings
 		
-		sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeListS));
+		sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 		
 		
 		// Result is converted to nvarchar so the translated text written in the loop below fits in
@@ -515,7 +515,7 @@ public class DueDateList : wfIRptInterface.IRptInterface
 		
 		if (lRecords > 0)
 		{
-			lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeListS);
+			lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			
 			// Same ceiling division as in the body: 45 rows with a page size of 20 gives 3 pages.
 			setIRptInterface_glGetRptPageCount = ((lRecords - 1) / lPageSize) + 1;

@@ -6,6 +6,7 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Permissions;
+using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.CRMMainLists
 {
@@ -53,15 +54,15 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.RptGroup)
+            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 int nLeadID;
                 string sResult;
                 string sLeadDesc;
                 string sLeadNumber;
                 nLeadID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));
-                sLeadDesc = DataMethods.gsGetDBValue(oClientInfo, "LeadDesc", "tdLeads", "LeadID=" + nLeadID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-                sLeadNumber = DataMethods.gsGetDBValue(oClientInfo, "LeadNumber", "tdLeads", "LeadID=" + nLeadID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                sLeadDesc = DataMethods.gsGetDBValue(oClientInfo, "LeadDesc", "tdLeads", "LeadID=" + nLeadID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                sLeadNumber = DataMethods.gsGetDBValue(oClientInfo, "LeadNumber", "tdLeads", "LeadID=" + nLeadID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 lRecordNumber++;
                 sResult = "<br><br>(" + lRecordNumber + ") " + sLeadNumber + ", " + sLeadDesc;
@@ -85,7 +86,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
             sReportDate = Dictionary.gsTranslate(oClientInfo, "Leaddaten Stand $1");
             sReportDate = StringFunctions.Replace(sReportDate, "$1", System.DateTime.Today.ToShortDateString());
             RetVal = new clsRptHeader();
-            RetVal.gAddItem("*", sReportDate, PublicEnums.wfEnumAligns.aliLeft);
+            RetVal.gAddItem("*", sReportDate, PublicEnums.wfEnumAligns.wfAlignLeft);
             return RetVal;
         }	// goGetRptHeader
 
@@ -119,7 +120,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
             dtDateFrom = DataTypeFunctions.gdtCDate(XmlFunctions.gsGetXMLText(sParams, "txtDateFrom", ""));
             dtDateTo = DataTypeFunctions.gdtCDate(XmlFunctions.gsGetXMLText(sParams, "txtDateTo", ""));
 
-            PageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.PageSizeReport);
+            PageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             if ( lPage < 1 )
             {
                 lRecordNumber = 0;
@@ -152,7 +153,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
             asContactResults = new string[] { "Offen", "Gewonnen", "Verloren", "Abgelaufen" };
             Dictionary.gbTranslateArray(oClientInfo, ref asContactResults);
 
-            rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, System.Convert.ToInt32(PageSize), sField, msGetTables(oClientInfo, sParams), sClause, "", sOrder, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, System.Convert.ToInt32(PageSize), sField, msGetTables(oClientInfo, sParams), sClause, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while ( !rs.EOF )
             {
                 LeadID = rs["hiddenLeadID"].lValue;
@@ -208,7 +209,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
                 sStr.bAppend("</tr>" + StringFunctions.vbCrLf());
                 sStr.bAppend("</table>" + StringFunctions.vbCrLf());
                 rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "lt.TransferDate,a.Matchcode,lts.StateDesc", "tdLeadTransfers lt LEFT JOIN tdPartners p ON lt.PartnerID=p.PartnerID " +
-                                                    " LEFT JOIN tdAddresses a ON p.AddressID=a.AddressID LEFT JOIN tdLeadTransferStates lts ON lt.TransferState=lts.StateID", "LeadID=" + LeadID, "", "TransferDate", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                    " LEFT JOIN tdAddresses a ON p.AddressID=a.AddressID LEFT JOIN tdLeadTransferStates lts ON lt.TransferState=lts.StateID", "LeadID=" + LeadID, "", "TransferDate", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if ( !rs2.EOF )
                 {
                     sStr.bAppend("<br>");
@@ -237,7 +238,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
                 {
                     sClause = sClause.gsClauseAnd("l.ChangeDate<" + dtDateTo.AddDays(1).gs2Sql());
                 }
-                rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "l.ChangeDate,du.UserName, lv.FieldName, lv.ValueOld, lv.ValueNew", "tsChangeLog l LEFT JOIN tsChangeLogValues lv ON l.LogID=lv.LogID LEFT JOIN tsDatabaseUsers du ON l.UserName=du.UserInitials", sClause, "", "l.ChangeDate", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "l.ChangeDate,du.UserName, lv.FieldName, lv.ValueOld, lv.ValueNew", "tsChangeLog l LEFT JOIN tsChangeLogValues lv ON l.LogID=lv.LogID LEFT JOIN tsDatabaseUsers du ON l.UserName=du.UserInitials", sClause, "", "l.ChangeDate", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if ( !rs2.EOF )
                 {
                     sStr.bAppend("<br>");
@@ -318,7 +319,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
                     sClause = sClause.gsClauseAnd("(ContactDate<" + dtDateTo.AddDays(1).gs2Sql() + " OR CreationDate<" + dtDateTo.AddDays(1).gs2Sql() + ")");
                 }
                 rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "ContactDate,ContactDesc,ContactDescText", 
-                            "tdSalesContacts", sClause, "", "ContactDate,ContactID", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                            "tdSalesContacts", sClause, "", "ContactDate,ContactID", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if ( !rs2.EOF )
                 {
                     sStr.bAppend("<br>");
@@ -365,10 +366,10 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
             string sClause;
 
             sClause = msGetClause(oClientInfo, sParams);
-            RetVal = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), sClause, "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            RetVal = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), sClause, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if ( RetVal > 0 )
             {
-                PageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.PageSizeReport);
+                PageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 RetVal = (RetVal - 1) / System.Convert.ToInt32(PageSize) + 1;
             }
             return RetVal;

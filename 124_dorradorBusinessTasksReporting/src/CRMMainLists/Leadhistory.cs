@@ -44,7 +44,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
             // L, LT and a, so none of them may be renamed here alone.
             sSQLTables = " tdPartners P INNER JOIN " + " tdLeadTransfers LT ON P.PartnerID = LT.PartnerID INNER JOIN " + " tdAddresses A_1 ON P.AddressID = A_1.AddressID LEFT OUTER JOIN " + " tdLeadTransferStates LTST ON LT.TransferState = LTST.StateID LEFT OUTER JOIN " + " tdLeads L INNER JOIN " + " tdAddresses A ON L.AddressID = A.AddressID ON LT.LeadID = L.LeadID LEFT OUTER JOIN " + " tdLeadStates LST ON L.LeadState = LST.StateID LEFT OUTER JOIN " + " tdLeadSources LS ON L.LeadSource = LS.SourceID ";
             sSQLOrder = msGetOrder(sParams);
-            if (nInfoString == wfInterface.PublicEnums.wfEnumRptInfoStrings.RptGroupValue)
+            if (nInfoString == wfInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // The group value is parsed to an int before it is concatenated into the clause,
                 // so only a number ever reaches the SQL text.
@@ -94,11 +94,11 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
         {
 
             var oHeader = new wfInterface.clsRptHeader();
-            oHeader.gAddItem("50", "Leadnummer", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
-            oHeader.gAddItem("25", "Weiterleitungsdatum", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfLeft);
-            oHeader.gAddItem("50", "Partner-Leadstatus", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
-            oHeader.gAddItem("150", "Partnerergebnis", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
-            oHeader.gAddItem("150", "Partner", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
+            oHeader.gAddItem("50", "Leadnummer", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+            oHeader.gAddItem("25", "Weiterleitungsdatum", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+            oHeader.gAddItem("50", "Partner-Leadstatus", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+            oHeader.gAddItem("150", "Partnerergebnis", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+            oHeader.gAddItem("150", "Partner", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
 
             oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 
@@ -122,7 +122,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
 
             // Uses the same page-size setting as glGetRptPageCount, so the page numbers the caller
             // gets from there line up with the rows fetched here.
-            sPageSize = Convert.ToString(dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, wfSys.PublicEnums.wfEnumPageSize.PageSizeRpt));
+            sPageSize = Convert.ToString(dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, wfSys.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
             // Result is converted to nvarchar so the loop below can overwrite the number with
             // translated text in the same column.
@@ -191,7 +191,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
 
             if (lRecordCount > 0)
             {
-                lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, wfSys.PublicEnums.wfEnumPageSize.PageSizeRpt);
+                lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, wfSys.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // Rounds up to whole pages. For example, 45 rows with page size 20 give 44 / 20 +
                 // 1 = 3, and 40 rows give 39 / 20 + 1 = 2.
                 return (lRecordCount - 1) / lPageSize + 1;

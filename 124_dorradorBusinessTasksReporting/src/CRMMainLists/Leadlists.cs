@@ -34,18 +34,18 @@ wfInterface.clsRptHeader wfInterface.IRptInterface.goGetRptHeader(wfData.ClientI
 {
 
             var oHeader = new wfInterface.clsRptHeader();
-            oHeader.gAddItem("50", "Leadnummer", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
-oHeader.gAddItem("100", "Erstkontaktdatum", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
-oHeader.gAddItem("150", "Kurzbezeichnung", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
-oHeader.gAddItem("50", "Adressnr.", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfMemo);
-oHeader.gAddItem("150", "Beschreibung", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
-oHeader.gAddItem("50", "Herkunft", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
-oHeader.gAddItem("100", "Status", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
-oHeader.gAddItem("100", "Ergebnis", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
-oHeader.gAddItem("150", "Auftragschance", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
-oHeader.gAddItem("100", "Vertreter", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
-oHeader.gAddItem("100", "Partner", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
-oHeader.gAddItem("*", "Kommentar", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", wfInterface.PublicEnums.wfEnumFont.wfNormal);
+            oHeader.gAddItem("50", "Leadnummer", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+oHeader.gAddItem("100", "Erstkontaktdatum", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+oHeader.gAddItem("150", "Kurzbezeichnung", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+oHeader.gAddItem("50", "Adressnr.", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+oHeader.gAddItem("150", "Beschreibung", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+oHeader.gAddItem("50", "Herkunft", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+oHeader.gAddItem("100", "Status", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+oHeader.gAddItem("100", "Ergebnis", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+oHeader.gAddItem("150", "Auftragschance", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+oHeader.gAddItem("100", "Vertreter", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+oHeader.gAddItem("100", "Partner", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
+oHeader.gAddItem("*", "Kommentar", wfInterface.PublicEnums.wfEnumAligns.wfaeNone, "", 0);
             oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
             return oHeader;
 
@@ -69,7 +69,7 @@ wfData.Recordset wfInterface.IRptInterface.grsGetRptBody(wfData.ClientInfo oClie
                             string[] asResult = new[] { "Offen", "Gewonnen", "Verloren", "Abgelaufen" };
                             dorrador.Sys.Main.Dictionary.gbTranslateArray(oClientInfo, ref asResult);
 
-                            sPageSize = Convert.ToString(dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, wfSys.PublicEnums.wfEnumPageSize.PageSizeRpt));
+                            sPageSize = Convert.ToString(dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, wfSys.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
                             // MemoText is cast to nvarchar(max) because SQL Server cannot group by
                             // text columns. The same expression must appear in sSQLGroup.
@@ -136,7 +136,7 @@ int wfInterface.IRptInterface.glGetRptPageCount(wfData.ClientInfo oClientInfo, s
 
                             if (lRecordCount > 0)
                             {
-                                lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, wfSys.PublicEnums.wfEnumPageSize.PageSizeRpt);
+                                lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, wfSys.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                                 // Rounds up to whole pages. For example, 21 rows with page size 10
                                 // give 20 / 10 + 1 = 3. No rows return 0 pages.
                                 return (lRecordCount - 1) / lPageSize + 1;
