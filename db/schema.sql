@@ -1008,7 +1008,8 @@ INSERT INTO tsMailFolderTypes (MailFolderTypeName, BusinessTask, BusinessTaskFul
   ('mfEWS', 'dorrador.BusinessTasks.Base.MailProvider.Ews', 'dorrador.BusinessTasks.Base.MailProvider.Ews.EwsClient', 0, 0, 0, 0, 0)
 ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdMailingListAddresses (MailingListID integer, EMail varchar(255));
-CREATE TABLE IF NOT EXISTS tdMailTemplateAddresses (MailTemplateID integer, AddressType integer NOT NULL DEFAULT 1, EMail varchar(255));
+CREATE TABLE IF NOT EXISTS tdMailTemplateAddressListPos (MailTemplateID integer, AddressType integer NOT NULL DEFAULT 1, AddressID integer NOT NULL DEFAULT 0,
+  ContactID integer NOT NULL DEFAULT 0, SubMailingListID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdMailRules (MailRuleID integer PRIMARY KEY, FolderID integer NOT NULL DEFAULT 0, OnSave smallint NOT NULL DEFAULT 0,
   OnMove smallint NOT NULL DEFAULT 0, OnRead smallint NOT NULL DEFAULT 0, OnDelete smallint NOT NULL DEFAULT 0, AllConditions smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdMailRuleConditions (MailRuleID integer, MailConditionName varchar(100), UseCondition smallint NOT NULL DEFAULT -1);
@@ -1055,3 +1056,417 @@ ALTER TABLE tdMailInfos ADD COLUMN IF NOT EXISTS ToSendNotification smallint NOT
 ALTER TABLE tdMailInfos ADD COLUMN IF NOT EXISTS OrigFolderID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MessageProviderID varchar(255);
 CREATE TABLE IF NOT EXISTS tdMailFolderErrorLog (LogID integer PRIMARY KEY, FolderID integer, ErrMessage text, TaskID integer NOT NULL DEFAULT 0,
   ErrorStart timestamp, ErrorEnd timestamp);
+-- ---------------------------------------------------------------------------------------------
+-- 011 CMS page engine (aspcms), 030/031 content types: a site of a site type (whose add-in is
+-- named by AssemblyName/ClassName), its layout and formats, the contents placed on it and the
+-- classes that render each content type; visitor rights and translations.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypes (SiteTypeID integer PRIMARY KEY, SiteTypeName varchar(255), SiteTypeClassID integer NOT NULL DEFAULT 0,
+  AssemblyName varchar(255), ClassName varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSSiteGroups (SiteGroupID integer PRIMARY KEY, SiteGroupDesc varchar(255), SiteGroupTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSSites (SiteID integer PRIMARY KEY, SiteDesc varchar(255), MainSiteGroupID integer NOT NULL DEFAULT 0,
+  SiteTypeID integer NOT NULL DEFAULT 0, LayoutID integer NOT NULL DEFAULT 0, FormatID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSContentTypeClasses (ContentTypeClassID integer PRIMARY KEY, AssemblyName varchar(255), ClassName varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSContentTypes (ContentTypeID integer PRIMARY KEY, ContentTypeName varchar(255), ContentTypeClassID integer);
+CREATE TABLE IF NOT EXISTS tdCMSContents (ContentID integer PRIMARY KEY, ContentName varchar(255), ContentTypeID integer);
+CREATE TABLE IF NOT EXISTS tdCMSSiteContents (SiteID integer, ContentID integer, Position integer NOT NULL DEFAULT 0, PRIMARY KEY (SiteID, ContentID));
+CREATE TABLE IF NOT EXISTS tdCMSFormats (FormatID integer PRIMARY KEY, FormatName varchar(255), Format varchar(4000), Font varchar(255),
+  AlternativeID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSLayouts (LayoutID integer PRIMARY KEY, LayoutName varchar(255), SiteTypeID integer NOT NULL DEFAULT 0,
+  DesignerID integer NOT NULL DEFAULT 0, Design text, AlternateLayoutID integer NOT NULL DEFAULT 0, AlternativeID integer NOT NULL DEFAULT 0,
+  DataViewID integer NOT NULL DEFAULT 0, DataViewFields varchar(4000), TargetField varchar(255), TargetField2 varchar(255),
+  TargetStatus integer NOT NULL DEFAULT 0, TargetStatus2 integer NOT NULL DEFAULT 0, ReferenceField varchar(255), ReferenceField2 varchar(255),
+  ReferenceStatus integer NOT NULL DEFAULT 0, ReferenceStatus2 integer NOT NULL DEFAULT 0, ReferenceDefault varchar(255), ReferenceDefault2 varchar(255),
+  NullReferenceType varchar(50), NullReferenceField varchar(255), NullReferenceStatus integer NOT NULL DEFAULT 0, SortStatus integer NOT NULL DEFAULT 0,
+  SortDynamicValuesStatus integer NOT NULL DEFAULT 0, EventParameter varchar(255), EventParameterStatus integer NOT NULL DEFAULT 0,
+  FreeClause varchar(4000), EntitySearchHistory varchar(255), EntitySearchHistoryStatus integer NOT NULL DEFAULT 0,
+  EntitySetReadRecordHistory varchar(255), DirectEntity varchar(255), DirectEntityField varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSMemos (ContentID integer, ShowLanguage varchar(10), Memo text, FormatID integer NOT NULL DEFAULT 0, PRIMARY KEY (ContentID, ShowLanguage));
+CREATE TABLE IF NOT EXISTS tdCMSImageGroups (ImageGroupID integer PRIMARY KEY, ImageGroupName varchar(255), Height varchar(20), Width varchar(20));
+CREATE TABLE IF NOT EXISTS tdCMSImages (ContentID integer, ShowLanguage varchar(10), Image varchar(255), Tooltip varchar(255), Height varchar(20),
+  Width varchar(20), Align varchar(20), vSpace varchar(20), hSpace varchar(20), ImageGroupID integer NOT NULL DEFAULT 0, PRIMARY KEY (ContentID, ShowLanguage));
+CREATE TABLE IF NOT EXISTS tdCMSUserRights (ObjectType integer, ObjectID integer, PermissionGroup varchar(50), Rights integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (ObjectType, ObjectID, PermissionGroup));
+CREATE TABLE IF NOT EXISTS tdCMSTranslations (Original varchar(4000), Language varchar(10), Category varchar(255), Translation varchar(4000));
+CREATE TABLE IF NOT EXISTS tdCMSBreadCrumbs (ContentID integer PRIMARY KEY, DelimiterString varchar(50), LayoutID integer NOT NULL DEFAULT 0,
+  DelimiterLayoutID integer NOT NULL DEFAULT 0, StartSiteGroupID integer NOT NULL DEFAULT 0, StartStatusID integer NOT NULL DEFAULT 0, FormatID integer NOT NULL DEFAULT 0);
+-- A page (site 1 in group 1) with a text and an image of an image group, in German and English;
+-- a page (site 2 in group 2 under group 1) with the breadcrumbs of 031.
+INSERT INTO tdCMSContentTypeClasses (ContentTypeClassID, AssemblyName, ClassName) VALUES
+  (1, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.TextPage'),
+  (2, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ImagePage'),
+  (3, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.Breadcrumbs');
+INSERT INTO tdCMSContentTypes (ContentTypeID, ContentTypeName, ContentTypeClassID) VALUES (1, 'Text', 1), (2, 'Bild', 2), (3, 'Brotkrumen', 3);
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeName) VALUES (1, 'Inhaltsseite');
+INSERT INTO tdCMSFormats (FormatID, FormatName, Format) VALUES (1, 'Standard', 'class="cms"');
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (1, 'Seite', 1, '<DIV>[Content:1][Content:2]</DIV>');
+INSERT INTO tdCMSSiteGroups (SiteGroupID, SiteGroupDesc, SiteGroupTree) VALUES (1, 'Start', '1.'), (2, 'Produkte', '1.2.');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID, FormatID) VALUES (1, 'Willkommen', 1, 1, 1, 1), (2, 'Neuheiten', 2, 1, 0, 0);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (1, 'Willkommen', 1), (2, 'Logo', 2), (3, 'Pfad', 3);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (1, 1, 1), (1, 2, 2), (2, 3, 1);
+INSERT INTO tdCMSBreadCrumbs (ContentID, DelimiterString) VALUES (3, '&gt;');
+INSERT INTO tdCMSMemos (ContentID, ShowLanguage, Memo, FormatID) VALUES (1, 'DE', '<DIV>Willkommen</DIV>', 0), (1, 'EN', '', 0);
+INSERT INTO tdCMSImageGroups (ImageGroupID, ImageGroupName, Height, Width) VALUES (1, 'Logos', '40', '120');
+INSERT INTO tdCMSImages (ContentID, ShowLanguage, Image, Tooltip, ImageGroupID) VALUES (2, 'DE', 'logo.png', 'Logo', 1);
+-- 024 CRM event sign-up: site type 2 (class 32) names the add-in; site 3 is its page (layout 2).
+CREATE TABLE IF NOT EXISTS tdCRMEvents (CRMEventID integer PRIMARY KEY, CRMEventName varchar(255), CRMEventCity varchar(100), CRMEventDate timestamp,
+  CRMEventManager varchar(50), CRMEventDateTo timestamp);
+CREATE TABLE IF NOT EXISTS tdCRMEventParticipants (CRMEventID integer, CRMAddressID integer, CRMContactID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypeCRMEvents (SiteTypeID integer PRIMARY KEY, AddressStatusID integer NOT NULL DEFAULT 0,
+  UseCurrentAccount smallint NOT NULL DEFAULT 0, TargetSiteGroupID integer NOT NULL DEFAULT 0, TargetSiteID integer NOT NULL DEFAULT 0,
+  MailTargetCC varchar(255), MailSource varchar(255), MailSubject varchar(255), MailSiteID integer NOT NULL DEFAULT 0, MailSiteGroupID integer NOT NULL DEFAULT 0);
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeName, SiteTypeClassID, AssemblyName, ClassName) VALUES
+  (2, 'Veranstaltung', 32, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInCRMEvent', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInCRMEvent.CRMEvent');
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (2, 'Anmeldung', 2, '<DIV>[Content:1]</DIV>');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (3, 'Anmeldung', 1, 2, 2);
+INSERT INTO tdCMSSiteTypeCRMEvents (SiteTypeID, UseCurrentAccount, TargetSiteGroupID, TargetSiteID) VALUES (2, -1, 2, 2);
+INSERT INTO tdCRMEvents (CRMEventID, CRMEventName, CRMEventCity) VALUES (1, 'Hausmesse', 'Bern');
+-- 027 newsletter subscription: site type 3 (class 12) names the add-in; site 4 is its page.
+CREATE TABLE IF NOT EXISTS tdNewsletter (NewsletterID integer PRIMARY KEY, NewsletterName varchar(255), CMSEnabled smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdNewsletterReceivers (NewsletterID integer, AddressID integer, ContactID integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (NewsletterID, AddressID, ContactID));
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeName, SiteTypeClassID, AssemblyName, ClassName) VALUES
+  (3, 'Newsletter', 12, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInNewsletter', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInNewsletter.Newsletter');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (4, 'Newsletter', 1, 3, 2);
+INSERT INTO tdNewsletter (NewsletterID, NewsletterName, CMSEnabled) VALUES (1, 'Neuigkeiten', -1), (2, 'Intern', 0);
+-- 023 business search: site type 4 (class 29) names the add-in and searches the sites (Pages);
+-- site 5 is its page (layout 3); the hits go to tdCMSBusinessSearchResults.
+ALTER TABLE tdCMSSites ADD COLUMN IF NOT EXISTS Title varchar(255), ADD COLUMN IF NOT EXISTS SearchEngineKey varchar(255),
+  ADD COLUMN IF NOT EXISTS DirectCategoryName varchar(255);
+ALTER TABLE tdCMSSiteGroups ADD COLUMN IF NOT EXISTS Title varchar(255), ADD COLUMN IF NOT EXISTS SearchEngineKey varchar(255),
+  ADD COLUMN IF NOT EXISTS DirectCategoryName varchar(255);
+CREATE TABLE IF NOT EXISTS tdCMSSiteGroupSites (SiteGroupID integer, SiteID integer, PRIMARY KEY (SiteGroupID, SiteID));
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypeBusinessSearch (SiteTypeID integer PRIMARY KEY, TargetStatusID integer NOT NULL DEFAULT 0,
+  MaxCount integer NOT NULL DEFAULT 0, CategoryCount integer NOT NULL DEFAULT 0, SearchDefinitions text, Contents text, Pages text,
+  TargetSiteID integer NOT NULL DEFAULT 0, TargetSiteGroupID integer NOT NULL DEFAULT 0, AllSites smallint NOT NULL DEFAULT 0,
+  UseSiteClauses smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSBusinessSearchResults (ResultID integer PRIMARY KEY, ClientID varchar(50), SiteTypeID integer,
+  Description1 varchar(255), Description2 varchar(255), Category varchar(100), URL varchar(1000), CreationDate timestamp);
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeName, SiteTypeClassID, AssemblyName, ClassName) VALUES
+  (4, 'Suche', 29, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInBusinessSearch', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInBusinessSearch.BusinessSearch');
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (3, 'Suche', 4, '<DIV><INPUT NAME="DataView_AllFields"></DIV>');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (5, 'Suche', 1, 4, 3);
+INSERT INTO tdCMSSiteGroupSites (SiteGroupID, SiteID) VALUES (1, 1), (2, 2), (1, 3), (1, 4), (1, 5);
+INSERT INTO tdCMSSiteTypeBusinessSearch (SiteTypeID, TargetStatusID, Pages) VALUES
+  (4, 900, '<Pages><Item><Search>-1</Search><RecordType>Sites</RecordType><OrderIndex>1</OrderIndex><SearchClause></SearchClause></Item></Pages>');
+
+-- ---------------------------------------------------------------------------------------------
+-- Report lists (issue 7): the report engines (071 SmartReportTools.goGenerateReportPageObject,
+-- 066 DataFunctions) create a report class from its tsReportingPage row (BusinessComponent =
+-- assembly, BusinessTaskFullName = class) through BasicFunctions.CreateObject.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tsReportingPage (ReportingName varchar(100) PRIMARY KEY, BusinessComponent varchar(255),
+  BusinessTask varchar(255), BusinessTaskFullName varchar(255));
+-- Every report class of these parts (124, 122, 123, 125, 126, 040, 043, 044) by its reporting name.
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('CompetitorHitList', 'dorrador.BusinessTasks.Reporting.CRMMainLists', 'CompetitorHitList', 'dorrador.BusinessTasks.Reporting.CRMMainLists.CompetitorHitList'),
+  ('DueDateList', 'dorrador.BusinessTasks.Reporting.CRMMainLists', 'DueDateList', 'dorrador.BusinessTasks.Reporting.CRMMainLists.DueDateList'),
+  ('LeadChangeLog', 'dorrador.BusinessTasks.Reporting.CRMMainLists', 'LeadChangeLog', 'dorrador.BusinessTasks.Reporting.CRMMainLists.LeadChangeLog'),
+  ('Leadhistory', 'dorrador.BusinessTasks.Reporting.CRMMainLists', 'Leadhistory', 'dorrador.BusinessTasks.Reporting.CRMMainLists.Leadhistory'),
+  ('Leadlists', 'dorrador.BusinessTasks.Reporting.CRMMainLists', 'Leadlists', 'dorrador.BusinessTasks.Reporting.CRMMainLists.Leadlists'),
+  ('LostLeads', 'dorrador.BusinessTasks.Reporting.CRMMainLists', 'LostLeads', 'dorrador.BusinessTasks.Reporting.CRMMainLists.LostLeads'),
+  ('PartnerLeads', 'dorrador.BusinessTasks.Reporting.CRMMainLists', 'PartnerLeads', 'dorrador.BusinessTasks.Reporting.CRMMainLists.PartnerLeads'),
+  ('AddressInfo', 'dorrador.BusinessTasks.Reporting.BaseLists', 'AddressInfo', 'dorrador.BusinessTasks.Reporting.BaseLists.AddressInfo'),
+  ('AddressesList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'AddressesList', 'dorrador.BusinessTasks.Reporting.BaseLists.AddressesList'),
+  ('BirthdayList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'BirthdayList', 'dorrador.BusinessTasks.Reporting.BaseLists.BirthdayList'),
+  ('CombinationsList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'CombinationsList', 'dorrador.BusinessTasks.Reporting.BaseLists.CombinationsList'),
+  ('CombinationsUsageList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'CombinationsUsageList', 'dorrador.BusinessTasks.Reporting.BaseLists.CombinationsUsageList'),
+  ('CustomerProductsList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'CustomerProductsList', 'dorrador.BusinessTasks.Reporting.BaseLists.CustomerProductsList'),
+  ('CustomersList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'CustomersList', 'dorrador.BusinessTasks.Reporting.BaseLists.CustomersList'),
+  ('DocumentCatalogs', 'dorrador.BusinessTasks.Reporting.BaseLists', 'DocumentCatalogs', 'dorrador.BusinessTasks.Reporting.BaseLists.DocumentCatalogs'),
+  ('EUVATCustomersCheck', 'dorrador.BusinessTasks.Reporting.BaseLists', 'EUVATCustomersCheck', 'dorrador.BusinessTasks.Reporting.BaseLists.EUVATCustomersCheck'),
+  ('EUVATSuppliersCheck', 'dorrador.BusinessTasks.Reporting.BaseLists', 'EUVATSuppliersCheck', 'dorrador.BusinessTasks.Reporting.BaseLists.EUVATSuppliersCheck'),
+  ('FMSCustomersList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'FMSCustomersList', 'dorrador.BusinessTasks.Reporting.BaseLists.FMSCustomersList'),
+  ('FMSImpersonalAccountsList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'FMSImpersonalAccountsList', 'dorrador.BusinessTasks.Reporting.BaseLists.FMSImpersonalAccountsList'),
+  ('FMSSuppliersList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'FMSSuppliersList', 'dorrador.BusinessTasks.Reporting.BaseLists.FMSSuppliersList'),
+  ('GroupsList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'GroupsList', 'dorrador.BusinessTasks.Reporting.BaseLists.GroupsList'),
+  ('IndustrySectorAddresses', 'dorrador.BusinessTasks.Reporting.BaseLists', 'IndustrySectorAddresses', 'dorrador.BusinessTasks.Reporting.BaseLists.IndustrySectorAddresses'),
+  ('ManufacturersList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'ManufacturersList', 'dorrador.BusinessTasks.Reporting.BaseLists.ManufacturersList'),
+  ('ProductComponentList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'ProductComponentList', 'dorrador.BusinessTasks.Reporting.BaseLists.ProductComponentList'),
+  ('ProductCustomersList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'ProductCustomersList', 'dorrador.BusinessTasks.Reporting.BaseLists.ProductCustomersList'),
+  ('ProductSuppliersList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'ProductSuppliersList', 'dorrador.BusinessTasks.Reporting.BaseLists.ProductSuppliersList'),
+  ('ProductsExtraProducts', 'dorrador.BusinessTasks.Reporting.BaseLists', 'ProductsExtraProducts', 'dorrador.BusinessTasks.Reporting.BaseLists.ProductsExtraProducts'),
+  ('ProjectSummary', 'dorrador.BusinessTasks.Reporting.BaseLists', 'ProjectSummary', 'dorrador.BusinessTasks.Reporting.BaseLists.ProjectSummary'),
+  ('Projectslist', 'dorrador.BusinessTasks.Reporting.BaseLists', 'Projectslist', 'dorrador.BusinessTasks.Reporting.BaseLists.Projectslist'),
+  ('RepCustList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'RepCustList', 'dorrador.BusinessTasks.Reporting.BaseLists.RepCustList'),
+  ('SuppliersList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'SuppliersList', 'dorrador.BusinessTasks.Reporting.BaseLists.SuppliersList'),
+  ('SupplierProductsList', 'dorrador.BusinessTasks.Reporting.BaseLists', 'SupplierProductsList', 'dorrador.BusinessTasks.Reporting.BaseLists.SupplierProductsList'),
+  ('CostCenterJournalMult', 'dorrador.BusinessTasks.Reporting.CostAccounting', 'CostCenterJournalMult', 'dorrador.BusinessTasks.Reporting.CostAccounting.CostCenterJournalMult'),
+  ('CostCenterPurchaseOrders', 'dorrador.BusinessTasks.Reporting.CostAccounting', 'CostCenterPurchaseOrders', 'dorrador.BusinessTasks.Reporting.CostAccounting.CostCenterPurchaseOrders'),
+  ('CostCenterSupplierProdStat', 'dorrador.BusinessTasks.Reporting.CostAccounting', 'CostCenterSupplierProdStat', 'dorrador.BusinessTasks.Reporting.CostAccounting.CostCenterSupplierProdStat'),
+  ('CostCenterSupplierStat', 'dorrador.BusinessTasks.Reporting.CostAccounting', 'CostCenterSupplierStat', 'dorrador.BusinessTasks.Reporting.CostAccounting.CostCenterSupplierStat'),
+  ('CostObjectiveJournalMult', 'dorrador.BusinessTasks.Reporting.CostAccounting', 'CostObjectiveJournalMult', 'dorrador.BusinessTasks.Reporting.CostAccounting.CostObjectiveJournalMult'),
+  ('CostProjectJournalMult', 'dorrador.BusinessTasks.Reporting.CostAccounting', 'CostProjectJournalMult', 'dorrador.BusinessTasks.Reporting.CostAccounting.CostProjectJournalMult'),
+  ('CommisionsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'CommisionsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.CommisionsList'),
+  ('ContactsAddressList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'ContactsAddressList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.ContactsAddressList'),
+  ('ContactsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'ContactsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.ContactsList'),
+  ('CustomerOrderCycleList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'CustomerOrderCycleList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.CustomerOrderCycleList'),
+  ('DistrictsCustsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'DistrictsCustsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.DistrictsCustsList'),
+  ('DistrictsSalesList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'DistrictsSalesList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.DistrictsSalesList'),
+  ('MyCustomerProdTurnover', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'MyCustomerProdTurnover', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.MyCustomerProdTurnover'),
+  ('MyCustomersTurnover', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'MyCustomersTurnover', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.MyCustomersTurnover'),
+  ('NoContactsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'NoContactsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.NoContactsList'),
+  ('OpportunitiesLossReason', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'OpportunitiesLossReason', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.OpportunitiesLossReason'),
+  ('OpportunityProductGroup', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'OpportunityProductGroup', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.OpportunityProductGroup'),
+  ('OppsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'OppsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.OppsList'),
+  ('Ratings', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'Ratings', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.Ratings'),
+  ('SalesOverdueList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'SalesOverdueList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.SalesOverdueList'),
+  ('SalesVisitsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'SalesVisitsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.SalesVisitsList'),
+  ('SalesVisitsListRepresentative', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'SalesVisitsListRepresentative', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.SalesVisitsListRepresentative'),
+  ('ToursCustsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'ToursCustsList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.ToursCustsList'),
+  ('ToursSalesList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'ToursSalesList', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.ToursSalesList'),
+  ('TurnoverCusts', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverCusts', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverCusts'),
+  ('TurnoverRep', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRep', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRep'),
+  ('TurnoverRepCust', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRepCust', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRepCust'),
+  ('TurnoverRepCustG', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRepCustG', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRepCustG'),
+  ('TurnoverRepDays', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRepDays', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRepDays'),
+  ('TurnoverRepG', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRepG', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRepG'),
+  ('TurnoverRepGCus', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRepGCus', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRepGCus'),
+  ('TurnoverRepGCusG', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRepGCusG', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRepGCusG'),
+  ('TurnoverRepGPer', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRepGPer', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRepGPer'),
+  ('TurnoverRepGPro', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRepGPro', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRepGPro'),
+  ('TurnoverRepGProG', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRepGProG', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRepGProG'),
+  ('TurnoverRepPer', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRepPer', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRepPer'),
+  ('TurnoverRepPro', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRepPro', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRepPro'),
+  ('TurnoverRepProGr', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRepProGr', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRepProGr'),
+  ('VisitGroupMembers', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'VisitGroupMembers', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.VisitGroupMembers'),
+  ('Comments', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'Comments', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.Comments'),
+  ('StateCategory', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'StateCategory', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.StateCategory'),
+  ('StateUser', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'StateUser', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.StateUser'),
+  ('SupplierCases', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'SupplierCases', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.SupplierCases'),
+  ('SupportSuppliersList', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'SuppliersList', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.SuppliersList'),
+  ('SupportCaseList', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'SupportCaseList', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.SupportCaseList'),
+  ('SupportCases', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'SupportCases', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.SupportCases'),
+  ('SupportProjectsList', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'SupportProjectsList', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.SupportProjectsList'),
+  ('CMSEntry', 'dorrador.BusinessTasks.Reporting.CMS', 'CMSEntry', 'dorrador.BusinessTasks.Reporting.CMS.CMSEntry'),
+  ('CMSLog', 'dorrador.BusinessTasks.Reporting.CMS', 'CMSLog', 'dorrador.BusinessTasks.Reporting.CMS.CMSLog'),
+  ('ForumEntries', 'dorrador.BusinessTasks.Reporting.CMS', 'ForumEntries', 'dorrador.BusinessTasks.Reporting.CMS.ForumEntries'),
+  ('FinalProductUsage', 'dorrador.BusinessTasks.Reporting.ManufacturingBaseLists', 'FinalProductUsage', 'dorrador.BusinessTasks.Reporting.ManufacturingBaseLists.FinalProductUsage'),
+  ('ProductUsage', 'dorrador.BusinessTasks.Reporting.ManufacturingBaseLists', 'ProductUsage', 'dorrador.BusinessTasks.Reporting.ManufacturingBaseLists.ProductUsage'),
+  ('WorkCenters', 'dorrador.BusinessTasks.Reporting.ManufacturingBaseLists', 'WorkCenters', 'dorrador.BusinessTasks.Reporting.ManufacturingBaseLists.WorkCenters'),
+  ('WorkProcesses', 'dorrador.BusinessTasks.Reporting.ManufacturingBaseLists', 'WorkProcesses', 'dorrador.BusinessTasks.Reporting.ManufacturingBaseLists.WorkProcesses'),
+  ('ShopConnectorLog', 'dorrador.BusinessTasks.Reporting.ShopConnector', 'ShopConnectorLog', 'dorrador.BusinessTasks.Reporting.ShopConnector.ShopConnectorLog')
+ON CONFLICT DO NOTHING;
+-- 124 Reporting.CRMMainLists: leads, their sources, states, competitors and hand-overs to partners
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS AddressNumber varchar(50);
+CREATE TABLE IF NOT EXISTS tdLeads (LeadID integer PRIMARY KEY, AddressID integer, LeadNumber varchar(50), FirstContactDate timestamp,
+  LeadDesc varchar(255), LeadSource integer, LeadState integer, Result integer NOT NULL DEFAULT 0, OpportunityID integer,
+  RepresentativeID integer, TransferDate timestamp, MemoText text);
+CREATE TABLE IF NOT EXISTS tdLeadSources (SourceID integer PRIMARY KEY, SourceDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdLeadStates (StateID integer PRIMARY KEY, StateDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdCompetitors (CompetitorID integer PRIMARY KEY, AddressID integer);
+CREATE TABLE IF NOT EXISTS tdLeadCompetitors (LeadID integer, CompetitorID integer);
+CREATE TABLE IF NOT EXISTS tdRepresentatives (RepresentativeID integer PRIMARY KEY, AddressID integer);
+CREATE TABLE IF NOT EXISTS tdPartners (PartnerID integer PRIMARY KEY, AddressID integer);
+CREATE TABLE IF NOT EXISTS tdLeadTransfers (LeadID integer, PartnerID integer, TransferDate timestamp, TransferState integer);
+CREATE TABLE IF NOT EXISTS tdSalesOpportunities (OpportunityID integer PRIMARY KEY, OpportunityDesc varchar(255));
+INSERT INTO tdAddresses (AddressID, Matchcode, AddressNumber) VALUES (12401, 'Kunde A', '12401'), (12402, 'Kunde B', '12402'),
+  (12403, 'Vertreter V', '12403'), (12404, 'Partner P', '12404') ON CONFLICT DO NOTHING;
+INSERT INTO tdLeadSources VALUES (1, 'Messe') ON CONFLICT DO NOTHING;
+INSERT INTO tdLeadStates VALUES (1, 'Neu'), (2, 'In Arbeit') ON CONFLICT DO NOTHING;
+INSERT INTO tdRepresentatives VALUES (1, 12403) ON CONFLICT DO NOTHING;
+INSERT INTO tdPartners VALUES (1, 12404) ON CONFLICT DO NOTHING;
+INSERT INTO tdLeads (LeadID, AddressID, LeadNumber, FirstContactDate, LeadDesc, LeadSource, LeadState, Result, RepresentativeID, TransferDate, MemoText) VALUES
+  (1, 12401, 'L-0001', '2026-03-01', 'Anlage', 1, 1, 1, 1, '2026-03-05', 'Rückruf'),
+  (2, 12402, 'L-0002', '2026-04-01', 'Wartung', 1, 2, 0, NULL, NULL, NULL) ON CONFLICT DO NOTHING;
+INSERT INTO tdLeadTransfers VALUES (1, 1, '2026-03-05', 1);
+
+-- ---------------------------------------------------------------------------------------------
+-- 062 FrontendApp.AspHelpTools: the help topics tree that HelpTools maintains
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdHelpTopics (TopicID integer PRIMARY KEY, TopicName varchar(255), ParentTopic integer, TopicIndex integer NOT NULL DEFAULT 0,
+  InActive smallint NOT NULL DEFAULT 0, CreationDate timestamp, CreationUser varchar(50));
+
+-- ---------------------------------------------------------------------------------------------
+-- 076 FrontendApp.AspTabletTools: the tablet home lines' handler (publisher Tablet, event
+-- GetModuleInfo) and what the task lines count: the users' tasks and the task teams' members
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
+VALUES ('Tablet', 'GetModuleInfo', 1, 76, 4, 'dorrador.FrontendApp.AspTabletTools', 'dorrador.FrontendApp.AspTabletTools.ModuleInfoEvent') ON CONFLICT DO NOTHING;
+ALTER TABLE tsTasks ADD COLUMN IF NOT EXISTS TaskTeam integer, ADD COLUMN IF NOT EXISTS ResourcePlanningID integer, ADD COLUMN IF NOT EXISTS TaskDueDate timestamp;
+CREATE TABLE IF NOT EXISTS tsTaskTeamMembers (TaskTeamID integer, UserName varchar(50), PRIMARY KEY (TaskTeamID, UserName));
+
+-- ---------------------------------------------------------------------------------------------
+-- 093 BusinessTasks.Base.RestApi: the API's logins (tdAPIConnections) with their settings per
+-- data type, the address groups entity set and the SmartReport SQL sources it publishes
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdAPIConnections (APIConnectionID integer PRIMARY KEY, LoginName varchar(100), Password varchar(255), PasswordHash varchar(255),
+  ErrCount integer NOT NULL DEFAULT 0, ErrDate timestamp, InActive smallint NOT NULL DEFAULT 0, Owner varchar(50), DivisionID integer NOT NULL DEFAULT 0,
+  IndividualDatasourcePermissions smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdAPIConnectionSettings (APIConnectionID integer, DataTypeDesc varchar(100), Active smallint NOT NULL DEFAULT 0,
+  Value1 varchar(255), Value2 varchar(255), Value3 varchar(255), PRIMARY KEY (APIConnectionID, DataTypeDesc));
+CREATE TABLE IF NOT EXISTS tdAPIConnectionSettingsSQLDataSources (APIConnectionID integer, SourceName varchar(100), Active smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (APIConnectionID, SourceName));
+CREATE TABLE IF NOT EXISTS tdAddressGroups (AddressGroupName varchar(50) PRIMARY KEY, AddressGroupDesc varchar(255), AddressGroupTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdSmartReportSQLDataSource (SourceName varchar(100) PRIMARY KEY, SourceDesc varchar(255), InfoText varchar(1000),
+  UseForApi smallint NOT NULL DEFAULT 0, SQLFields text, SQLTables text, SQLClause text, SQLOrderBy text, SQLGroupBy text);
+CREATE TABLE IF NOT EXISTS tdSmartReportSQLDataSourceParams (SourceName varchar(100), ParamName varchar(100), CtlType varchar(50), AddClause text,
+  PRIMARY KEY (SourceName, ParamName));
+-- 091: keyword reports imported from mails by the rule action ImportAttachment (GoogleKeywordReport).
+CREATE TABLE IF NOT EXISTS tdGoogleImportKeywordReport (ImportID integer PRIMARY KEY, BatchID integer, AdwordDate timestamp, Campain varchar(50),
+  AdGroup varchar(50), Keyword varchar(50), Clicks numeric(19,4), Utm_Source varchar(255), Utm_Medium varchar(255), Utm_Term varchar(255),
+  Utm_Content varchar(255), Utm_Campaign varchar(255));
+-- 122 Reporting.BaseLists: the customer list (customers with address, groups, conditions, lists)
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Name1 varchar(100), ADD COLUMN IF NOT EXISTS Name2 varchar(100),
+  ADD COLUMN IF NOT EXISTS Street varchar(100), ADD COLUMN IF NOT EXISTS Street2 varchar(100), ADD COLUMN IF NOT EXISTS Country varchar(10),
+  ADD COLUMN IF NOT EXISTS PostalCode varchar(20), ADD COLUMN IF NOT EXISTS City varchar(100), ADD COLUMN IF NOT EXISTS AddrRepresentativeID integer;
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CustomerNumber varchar(50), ADD COLUMN IF NOT EXISTS MatchcodeAdd varchar(100),
+  ADD COLUMN IF NOT EXISTS CustomerGroup varchar(50), ADD COLUMN IF NOT EXISTS Representative integer, ADD COLUMN IF NOT EXISTS PriceListID integer,
+  ADD COLUMN IF NOT EXISTS DiscountListID integer, ADD COLUMN IF NOT EXISTS PaymentConditions integer, ADD COLUMN IF NOT EXISTS ReminderCondition integer,
+  ADD COLUMN IF NOT EXISTS PriceGroup varchar(50), ADD COLUMN IF NOT EXISTS Discount numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PaymentBehavior varchar(50), ADD COLUMN IF NOT EXISTS ABCCategory varchar(10),
+  ADD COLUMN IF NOT EXISTS CollectiveInvoiceType varchar(50), ADD COLUMN IF NOT EXISTS CreationDate timestamp,
+  ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS RepresentativeNumber varchar(50);
+CREATE TABLE IF NOT EXISTS tdCustomerGroups (CustomerGroupName varchar(50) PRIMARY KEY, CustomerGroupTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceListDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdDiscountLists (DiscountListID integer PRIMARY KEY, DiscountListDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY, ConditionDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdCollectiveInvoiceTypes (InvoiceName varchar(50) PRIMARY KEY, InvoiceDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdBankData (BankDataID integer PRIMARY KEY, CustomerID integer, BankIBAN varchar(34), BankBIC varchar(11),
+  SEPAMandat varchar(50), SEPADate timestamp);
+CREATE TABLE IF NOT EXISTS tdAttributes (AttributeName varchar(100) PRIMARY KEY, AttributeDesc varchar(255), AttributeType integer NOT NULL DEFAULT 0,
+  FieldEntity integer NOT NULL DEFAULT 0, FieldEntityDescType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdAttributeTargets (AttributeName varchar(100), AttributeEntity integer);
+CREATE TABLE IF NOT EXISTS tdAttributeValues (EntityID integer, RecordID integer, PRIMARY KEY (EntityID, RecordID));
+CREATE TABLE IF NOT EXISTS tsReportingSettings (SettingID integer PRIMARY KEY, ReportingSettingName varchar(255), UserName varchar(50));
+CREATE TABLE IF NOT EXISTS tsReportingSettingCols (SettingID integer, ColDesc varchar(255), ShowCol smallint NOT NULL DEFAULT 0);
+INSERT INTO tdCustomerGroups VALUES ('Handel', '01'), ('Fachhandel', '0101'), ('Industrie', '02') ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, Matchcode, Name1, City) VALUES (12211, 'Müller', 'Müller GmbH', 'Köln'),
+  (12212, 'Schmidt', 'Schmidt KG', 'Bonn'), (12213, 'Alt', 'Alt AG', 'Trier') ON CONFLICT DO NOTHING;
+INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CustomerGroup, InActive) VALUES (12211, 12211, 'K-12211', 'Fachhandel', 0),
+  (12212, 12212, 'K-12212', 'Industrie', 0), (12213, 12213, 'K-12213', 'Handel', -1) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 112 BusinessTasks.OpenItems.Accounting: customer open items (main row with its totals, sub rows
+-- for invoices and payments), the payment behaviour they write back to the customer, the batch
+-- positions they flag; the accounting-transfer queue (ItemType 1 sales order, 2 purchase order,
+-- 5 customer, 6 supplier, 8 received and 9 outgoing payment; TransferStatus 0 waiting,
+-- 1 transferred, 2 failed), its batches and the files the plug-ins store; the transfer run as a
+-- server process (sParams "TransferType;DateFrom;DateTo").
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdOpenItemsDebtMain (OpenItemID integer PRIMARY KEY);
+ALTER TABLE tdOpenItemsDebtMain ADD COLUMN IF NOT EXISTS OpenItemNr varchar(50), ADD COLUMN IF NOT EXISTS BookingID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BookingSource integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DivisionNr integer, ADD COLUMN IF NOT EXISTS Period integer,
+  ADD COLUMN IF NOT EXISTS CustomerID integer, ADD COLUMN IF NOT EXISTS InitialDate timestamp, ADD COLUMN IF NOT EXISTS AddressID integer,
+  ADD COLUMN IF NOT EXISTS DocumentNr varchar(50), ADD COLUMN IF NOT EXISTS DueDate timestamp, ADD COLUMN IF NOT EXISTS DueDateCashDiscount1 timestamp,
+  ADD COLUMN IF NOT EXISTS DueDateCashDiscount2 timestamp, ADD COLUMN IF NOT EXISTS PaymentCondition integer, ADD COLUMN IF NOT EXISTS CollectionType varchar(20),
+  ADD COLUMN IF NOT EXISTS PaymentTarget integer, ADD COLUMN IF NOT EXISTS CashDiscountDuration1 integer, ADD COLUMN IF NOT EXISTS CashDiscountDuration2 integer,
+  ADD COLUMN IF NOT EXISTS CashDiscountPercentage1 numeric(19,4), ADD COLUMN IF NOT EXISTS CashDiscountPercentage2 numeric(19,4),
+  ADD COLUMN IF NOT EXISTS RepresentativeID integer, ADD COLUMN IF NOT EXISTS CurrUnit varchar(10),
+  ADD COLUMN IF NOT EXISTS SumInvoiced numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumInvoicedInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SumPayed numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPayedInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SumCashDiscount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumCashDiscountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Completed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReminderLevel integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS VATNotDue integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CreditCard varchar(50), ADD COLUMN IF NOT EXISTS CreditCardNumber varchar(50),
+  ADD COLUMN IF NOT EXISTS CreditCardCheckNumber varchar(10), ADD COLUMN IF NOT EXISTS CreditCardValidTo integer, ADD COLUMN IF NOT EXISTS CreditCardPermission varchar(50),
+  ADD COLUMN IF NOT EXISTS CreditCardHolder varchar(100), ADD COLUMN IF NOT EXISTS TaxKey integer, ADD COLUMN IF NOT EXISTS OPBankDataID integer,
+  ADD COLUMN IF NOT EXISTS ReferenceText varchar(100), ADD COLUMN IF NOT EXISTS HasSumCashDiscountable integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SumInvoicedCashDiscountable numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS InitialSalesOrderID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdOpenItemsDebtSub (OpenItemSubID integer PRIMARY KEY);
+ALTER TABLE tdOpenItemsDebtSub ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD COLUMN IF NOT EXISTS BookingID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BookingSource integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DocumentNr varchar(50), ADD COLUMN IF NOT EXISTS DocumentDate timestamp,
+  ADD COLUMN IF NOT EXISTS BookingDate timestamp, ADD COLUMN IF NOT EXISTS CurrUnitExternal varchar(10),
+  ADD COLUMN IF NOT EXISTS Invoiced numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS InvoicedInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS InvoicedExternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Payed numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PayedInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PayedExternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CashDiscount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CashDiscountExternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AccountID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS HasSumCashDiscountable integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SumInvoicedCashDiscountable numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS PaymentBehavior varchar(10);
+CREATE TABLE IF NOT EXISTS tdReminderLevels (LevelID integer PRIMARY KEY, LevelNumber integer, ReminderCondition integer);
+CREATE TABLE IF NOT EXISTS tdDebitAdviceBatchPos (PosID integer PRIMARY KEY);
+ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD COLUMN IF NOT EXISTS ProcessFlag integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OpenItemChanged smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdPaymentDebtBatchPos (PosID integer PRIMARY KEY);
+ALTER TABLE tdPaymentDebtBatchPos ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD COLUMN IF NOT EXISTS OpenItemChanged smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdTransferAccounting (TransferID integer PRIMARY KEY, ItemType integer, ItemID integer, TransferStatus smallint NOT NULL DEFAULT 0,
+  DivisionNr integer, BookingDate timestamp, ExternalID varchar(255), UserName varchar(50), CreationDate timestamp);
+CREATE TABLE IF NOT EXISTS tdTransferAccountingBatches (BatchID integer PRIMARY KEY, DivisionNr integer, TransferType integer, UserName varchar(50), CreationDate timestamp);
+CREATE TABLE IF NOT EXISTS tdTransferAccountingBatchItems (BatchItemID integer PRIMARY KEY, BatchID integer, TransferID integer, TransferStatus smallint);
+CREATE TABLE IF NOT EXISTS tdTransferAccountingFileGroups (FileGroupID integer PRIMARY KEY, DivisionNr integer, CreationDate timestamp, CreationUser varchar(50),
+  FileGroupShortDesc varchar(20), FileGroupDesc varchar(255), ApplicationID integer, BatchID integer);
+CREATE TABLE IF NOT EXISTS tdTransferAccountingFiles (FileID integer PRIMARY KEY, FileGroupID integer, FileName varchar(255), "binary" smallint NOT NULL DEFAULT 0,
+  FileContent text, DATEVTransferDate timestamp);
+CREATE TABLE IF NOT EXISTS tdBookingJournalPos (PosID integer PRIMARY KEY);
+ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS AccountType integer, ADD COLUMN IF NOT EXISTS AccountID integer,
+  ADD COLUMN IF NOT EXISTS ContraAccountType integer, ADD COLUMN IF NOT EXISTS ContraAccountID integer, ADD COLUMN IF NOT EXISTS DivisionNr integer,
+  ADD COLUMN IF NOT EXISTS BookingDate timestamp, ADD COLUMN IF NOT EXISTS BookingPeriod integer, ADD COLUMN IF NOT EXISTS DebitAmountInternal numeric(19,4),
+  ADD COLUMN IF NOT EXISTS CreditAmountInternal numeric(19,4), ADD COLUMN IF NOT EXISTS OpenItemSubID integer, ADD COLUMN IF NOT EXISTS BookingText varchar(255);
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('TransferAccounting', 'dorrador.BusinessTasks.OpenItems.Accounting', 'dorrador.BusinessTasks.OpenItems.TransferAccounting.TransferProcess', 50);
+
+-- ---------------------------------------------------------------------------------------------
+-- 152 BusinessTasks.Stock.StockMovement: movement types, withdrawal procedures (the class that
+-- picks the balances to withdraw from, named "assembly.class" and split at the last dot for
+-- CreateObject: 002 ValuationGroup), the stock per main, warehouse and ident group and their
+-- journals, the session positions a movement is read from; the product, warehouse and division
+-- settings that the engine and 155's valuation read
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS AllowNegative integer NOT NULL DEFAULT 2,
+  ADD COLUMN IF NOT EXISTS StockWithDrawalProcedure integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS StockUnit varchar(50),
+  ADD COLUMN IF NOT EXISTS RevenueBase integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReplaceNullValuation integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ReplaceMeanPurchasePrice integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductType integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ValuationPrice numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Stock numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdWarehouses ADD COLUMN IF NOT EXISTS AllowNegative integer NOT NULL DEFAULT 2,
+  ADD COLUMN IF NOT EXISTS WarehouseType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehousePrio integer NOT NULL DEFAULT 0;
+ALTER TABLE tdProductStockInfo ADD COLUMN IF NOT EXISTS MainWarehouse integer, ADD COLUMN IF NOT EXISTS Stock numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdProductTypes (ProductTypeID integer PRIMARY KEY, ProductTypeDesc varchar(100), IsStock smallint NOT NULL DEFAULT -1);
+CREATE TABLE IF NOT EXISTS tdDivisions (DivisionID integer PRIMARY KEY, MenuText varchar(100), MenuColor varchar(50), DefaultWarehouse integer NOT NULL DEFAULT 0);
+INSERT INTO tdDivisions (DivisionID) VALUES (1) ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdWarehouseTypes (WarehouseTypeID integer PRIMARY KEY, WarehouseTypeDesc varchar(100),
+  HasStocks smallint NOT NULL DEFAULT -1, Blocked smallint NOT NULL DEFAULT 0, WithSubWarehouses integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStockProperties (PropertyName varchar(100) PRIMARY KEY, PropertyValue varchar(255));
+CREATE TABLE IF NOT EXISTS tdStockMovementTypes (MovementID integer PRIMARY KEY, MovementDesc varchar(100),
+  AddPosition smallint NOT NULL DEFAULT 0, RemovePosition smallint NOT NULL DEFAULT 0, TransferProduct smallint NOT NULL DEFAULT 0,
+  TransferWarehouse smallint NOT NULL DEFAULT 0, AddToNegative smallint NOT NULL DEFAULT 0, RemoveFromNegative smallint NOT NULL DEFAULT 0,
+  ChangeEK smallint NOT NULL DEFAULT 0, ChangeManufacturing smallint NOT NULL DEFAULT 0, MovementExclusion varchar(255),
+  TransferWarehouseDevice smallint NOT NULL DEFAULT 0, WithSubWarehouses integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStockWithDrawalTypes (StockWithDrawalID integer PRIMARY KEY, StockWithDrawalDesc varchar(100),
+  StockWithDrawalFunction varchar(255), WithSubWarehouses integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStockMain (StockMainID integer PRIMARY KEY, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Unit varchar(50), MovementDate timestamp, Price numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStockWarehouses (StockWarehouseID integer PRIMARY KEY, StockMainID integer, WarehouseID integer,
+  WarehouseQuantity numeric(19,4) NOT NULL DEFAULT 0, WarehouseUnit varchar(50), VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStockSerialNumbers (StockWarehouseID integer, IdentGroup integer, PRIMARY KEY (StockWarehouseID, IdentGroup));
+CREATE TABLE IF NOT EXISTS tdStockJournalMain (JournalMainID integer PRIMARY KEY, PosID integer, StockMainID integer, ProductID integer,
+  QuantityAdded numeric(19,4) NOT NULL DEFAULT 0, QuantityRemoved numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0,
+  Unit varchar(50), MovementDate timestamp, DivisionNr integer NOT NULL DEFAULT 0, StockUnit varchar(50), StockMovementDate timestamp);
+CREATE TABLE IF NOT EXISTS tdStockJournalWarehouse (JournalWarehouseID integer PRIMARY KEY, JournalMainID integer, StockWarehouseID integer,
+  QuantityAdded numeric(19,4) NOT NULL DEFAULT 0, QuantityRemoved numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), WarehouseID integer,
+  VariantID integer NOT NULL DEFAULT 0, InternalProductValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStockJournalSerialNumbers (JournalWarehouseID integer, IdentGroup integer, PRIMARY KEY (JournalWarehouseID, IdentGroup));
+CREATE TABLE IF NOT EXISTS tdStockErr (ProductID integer, VariantID integer, WarehouseID integer, Quantity numeric(19,4), QuantityJournal numeric(19,4));
+CREATE TABLE IF NOT EXISTS tdStockSessionPos (PosID integer PRIMARY KEY, SessionID integer, PosState integer NOT NULL DEFAULT 0,
+  MovementType integer, ProductID integer, SourceWarehouseID integer NOT NULL DEFAULT 0, TargetWarehouseID integer NOT NULL DEFAULT 0,
+  Quantity numeric(19,4), Unit varchar(50), Price numeric(19,4) NOT NULL DEFAULT 0, MovementDate timestamp,
+  WarehouseDevice integer NOT NULL DEFAULT 0, ReservationPosID integer NOT NULL DEFAULT 0, ProductInfo text);
+INSERT INTO tdWarehouseTypes (WarehouseTypeID, WarehouseTypeDesc) VALUES (1, 'Lager');
+INSERT INTO tdStockMovementTypes (MovementID, MovementDesc, AddPosition, RemovePosition, MovementExclusion) VALUES
+  (1, 'Wareneingang', -1, 0, 'Stock'), (2, 'Entnahme', 0, -1, 'Stock');
+INSERT INTO tdStockWithDrawalTypes (StockWithDrawalID, StockWithDrawalDesc, StockWithDrawalFunction) VALUES
+  (1, 'Nach Wertungsgruppe', 'dorrador.BusinessTasks.Stock.Valuation.ValuationGroup.ValuationGroup');
+INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID, WarehouseType, AllowNegative) VALUES
+  (9521, 'L-9521', 0, 1, 2), (9522, 'L-9522', 0, 1, 1);
+INSERT INTO tdWarehouseDivisions (WarehouseID, DivisionID) VALUES (9521, 1), (9522, 1);
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, StockWithDrawalProcedure) VALUES
+  (9521, 'P-9521', 'Stk', 1), (9522, 'P-9522', 'Stk', 1);
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, StockWithDrawalProcedure, AllowNegative) VALUES (9523, 'P-9523', 'Stk', 1, 1);
+-- 155: the days of journal a valuation averages over (0: all), and the recalculation of the
+-- products' valuations, a server process.
+INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Stock_ValuationDays', '0');
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('ProductReOrg', 'dorrador.BusinessTasks.Stock.StockValuation', 'dorrador.BusinessTasks.Stock.StockValuation.ProcessProductReOrg', 50);
+-- 112: supplier open items as the cash-discount conversion reads them, and that conversion as a
+-- before-handler of the workplace start (UpdateOpenItems, once: general property
+-- UpdateOpenItemsCashDiscount 2 marks it done).
+ALTER TABLE tdOpenItemsCredMain ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS SumCashDiscountInternal numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdOpenItemsCredSub (OpenItemSubID integer PRIMARY KEY);
+ALTER TABLE tdOpenItemsCredSub ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD COLUMN IF NOT EXISTS CurrUnitExternal varchar(10),
+  ADD COLUMN IF NOT EXISTS BookingDate timestamp, ADD COLUMN IF NOT EXISTS CashDiscount numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CashDiscountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountExternal numeric(19,4) NOT NULL DEFAULT 0;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
+VALUES ('Workplace', 'WorkplaceStart', 1, 112, 3, 'dorrador.BusinessTasks.OpenItems.Accounting', 'dorrador.BusinessTasks.OpenItems.Accounting.UpdateOpenItems');

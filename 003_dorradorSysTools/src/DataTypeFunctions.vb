@@ -33,6 +33,9 @@ Public Class DataTypeFunctions
         DT_TIMEONLY = wfDataTypeTime
         DT_CURRENCY = wfDataTypeNumber
         DT_LONG = wfDataTypeInt
+        wfSTR = wfDataTypeString
+        wfCUR = wfDataTypeNumber
+        wfINT = wfDataTypeInt
     End Enum
 
     Public Enum wfEnumDateFormats

@@ -94,10 +94,10 @@ namespace dorraDor.FrontendSystem.Permission
                 else
                 {
                     sSql = "INSERT tsSecDataPermissionUsers (PermissionName,DivisionNr,UserName,UserType) VALUES ($1$,$2$,$3$,$4$)";
-                    sSql = Replace(sSql, "$1$", sPermName.gs2Sql(),sCompare:true);
-                    sSql = Replace(sSql, "$2$", sDiv.glCInt(), sCompare: true);
-                    sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(), sCompare: true);
-                    sSql = Replace(sSql, "$4$", sType.glCInt(), sCompare:true);
+                    sSql = Replace(sSql, "$1$", sPermName.gs2Sql(),bBinaryMode: true);
+                    sSql = Replace(sSql, "$2$", sDiv.glCInt(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$4$", sType.glCInt(), bBinaryMode: true);
                     if (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0)
                         return -1;  //failed to add new user group permissions
                     else
@@ -160,11 +160,11 @@ namespace dorraDor.FrontendSystem.Permission
                             // Children start with UserRight 0, the "not set" value used by
                             // gbSaveTaskPermConfig.
                             sSql = "INSERT tsSecTaskPermissionUsers (PermissionName,DivisionNr,UserName,UserType,UserRight) VALUES ($1$,$2$,$3$,$4$,$5$)";
-                            sSql = Replace(sSql, "$1$", MethodDatas.get_Fields("sIndex").sValue.gs2Sql(),sCompare:true);
-                            sSql = Replace(sSql, "$2$", sDiv.glCInt(), sCompare: true);
-                            sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(),sCompare:true);
-                            sSql = Replace(sSql, "$4$", sType.glCInt(), sCompare: true);
-                            sSql = Replace(sSql, "$5$", "0",sCompare: true);
+                            sSql = Replace(sSql, "$1$", MethodDatas.get_Fields("sIndex").sValue.gs2Sql(),bBinaryMode: true);
+                            sSql = Replace(sSql, "$2$", sDiv.glCInt(), bBinaryMode: true);
+                            sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(),bBinaryMode: true);
+                            sSql = Replace(sSql, "$4$", sType.glCInt(), bBinaryMode: true);
+                            sSql = Replace(sSql, "$5$", "0",bBinaryMode: true);
                             DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData);
 
                             MethodDatas.MoveNext();
@@ -179,7 +179,7 @@ namespace dorraDor.FrontendSystem.Permission
                         SqlClause1 = "ItemParent LIKE " + (Mid(sPermName, 11) + "%").gs2Sql();
 
                         MethodDatas = DataMethods.grsGetDBRecordset(oClientInfo, "('WorkPlace_'+ItemID) as sIndex, ItemDescription as PermissionDesc",
-                                                                                        "tsMenuTree", SqlClause1, "", "ItemIndex", iSource: wfEnumDataSources.wfDataSourceData);
+                                                                                        "tsMenuTree", SqlClause1, "", "ItemIndex", nDataSource: wfEnumDataSources.wfDataSourceData);
                         while (MethodDatas.EOF == false)
                         {
                             // As with entity methods, existing child rows are deleted first so
@@ -188,11 +188,11 @@ namespace dorraDor.FrontendSystem.Permission
                             DataMethods2.glDBExecute(oClientInfo, sDelSQL);
 
                             sSql = "INSERT tsSecTaskPermissionUsers (PermissionName,DivisionNr,UserName,UserType,UserRight) VALUES ($1$,$2$,$3$,$4$,$5$)";
-                            sSql = Replace(sSql, "$1$", MethodDatas.get_Fields("sIndex").sValue.gs2Sql(), sCompare: true);
-                            sSql = Replace(sSql, "$2$", sDiv.glCInt(), sCompare: true);
-                            sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(), sCompare: true);
-                            sSql = Replace(sSql, "$4$", sType.glCInt(), sCompare: true);
-                            sSql = Replace(sSql, "$5$", "0", sCompare: true);
+                            sSql = Replace(sSql, "$1$", MethodDatas.get_Fields("sIndex").sValue.gs2Sql(), bBinaryMode: true);
+                            sSql = Replace(sSql, "$2$", sDiv.glCInt(), bBinaryMode: true);
+                            sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(), bBinaryMode: true);
+                            sSql = Replace(sSql, "$4$", sType.glCInt(), bBinaryMode: true);
+                            sSql = Replace(sSql, "$5$", "0", bBinaryMode: true);
                             DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData);
 
                             MethodDatas.MoveNext();
@@ -203,11 +203,11 @@ namespace dorraDor.FrontendSystem.Permission
                     // The parent row itself, also with UserRight 0. It is inserted for any task
                     // permission name, with or without children.
                     sSql = "INSERT tsSecTaskPermissionUsers (PermissionName,DivisionNr,UserName,UserType,UserRight) VALUES ($1$,$2$,$3$,$4$,$5$)";
-                    sSql = Replace(sSql, "$1$", sPermName.gs2Sql(),sCompare:true);
-                    sSql = Replace(sSql, "$2$", sDiv.glCInt(), sCompare: true);
-                    sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(),sCompare:true);
-                    sSql = Replace(sSql, "$4$", sType.glCInt(), sCompare: true);
-                    sSql = Replace(sSql, "$5$", "0",sCompare:true);
+                    sSql = Replace(sSql, "$1$", sPermName.gs2Sql(),bBinaryMode: true);
+                    sSql = Replace(sSql, "$2$", sDiv.glCInt(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(),bBinaryMode: true);
+                    sSql = Replace(sSql, "$4$", sType.glCInt(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$5$", "0",bBinaryMode: true);
                     
                     if (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0)
                         return -1;  //failed to add new user group permissions
@@ -271,7 +271,7 @@ namespace dorraDor.FrontendSystem.Permission
                     sSqlClause = "ItemParent LIKE " + (Mid(sPermissionName, 11) + "%").gs2Sql();
 
                     MethodDatas = DataMethods.grsGetDBRecordset(oClientInfo, "('WorkPlace_'+ItemID) as sIndex, ItemDescription as PermissionDesc",
-                                                                "tsMenuTree", sSqlClause, "", "ItemIndex", iSource: wfEnumDataSources.wfDataSourceData);
+                                                                "tsMenuTree", sSqlClause, "", "ItemIndex", nDataSource: wfEnumDataSources.wfDataSourceData);
                     
                     while(MethodDatas.EOF == false)
                     {
@@ -324,15 +324,15 @@ namespace dorraDor.FrontendSystem.Permission
                     if (DataMethods.gsGetDBValue(oClientInfo, "PropertyName", "tsSecBaseData", "PropertyName=" + sProp[i].gs2Sql(), "", wfEnumDataSources.wfDataSourceData).bIsNotNullOrEmpty())
                     {
                         sSql = "UPDATE tsSecBaseData SET PropertyValue=$1$ WHERE PropertyName=" + sProp[i].gs2Sql();
-                        sSql = Replace(sSql, "$1$", sValue.gs2Sql(),sCompare:true);
+                        sSql = Replace(sSql, "$1$", sValue.gs2Sql(),bBinaryMode: true);
 
                         bResult = DataMethods2.glDBExecute(oClientInfo, sSql) > 0;
                     }
                     else
                     {
                         sSql = "INSERT tsSecBaseData (PropertyName,PropertyValue) VALUES ($1$,$2$)";
-                        sSql = Replace(sSql, "$1$", sProp[i].gs2Sql(), sCompare: true);
-                        sSql = Replace(sSql, "$2$", sValue.gs2Sql(), sCompare: true);
+                        sSql = Replace(sSql, "$1$", sProp[i].gs2Sql(), bBinaryMode: true);
+                        sSql = Replace(sSql, "$2$", sValue.gs2Sql(), bBinaryMode: true);
                         
                         bResult = DataMethods2.glDBExecute(oClientInfo, sSql) > 0;
                     }
@@ -375,10 +375,10 @@ namespace dorraDor.FrontendSystem.Permission
                 else
                 {
                     sSql = "INSERT tsSecFieldPermissionUsers (PermissionName,DivisionNr,UserName,UserType) VALUES ($1$,$2$,$3$,$4$)";
-                    sSql = Replace(sSql, "$1$", sPermName.gs2Sql(), sCompare: true);
-                    sSql = Replace(sSql, "$2$", sDiv.glCInt(), sCompare: true);
-                    sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(), sCompare: true);
-                    sSql = Replace(sSql, "$4$", sType.glCInt(), sCompare: true);
+                    sSql = Replace(sSql, "$1$", sPermName.gs2Sql(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$2$", sDiv.glCInt(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$4$", sType.glCInt(), bBinaryMode: true);
                     
                     return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0);
                 }
@@ -415,15 +415,15 @@ namespace dorraDor.FrontendSystem.Permission
                 else
                 {
                     sSql = "INSERT tsSecRulePermissionUsers (PermissionName,DivisionNr,UserName,UserType,CompareType,CompareValue,CompareValue2) VALUES ($1$,$2$,$3$,$4$,$5$,$6$,$7$)";
-                    sSql = Replace(sSql, "$1$", sPermName.gs2Sql(), sCompare: true);
-                    sSql = Replace(sSql, "$2$", sDiv.glCInt(), sCompare: true);
-                    sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(), sCompare: true);
-                    sSql = Replace(sSql, "$4$", sType.glCInt(), sCompare: true);
-                    sSql = Replace(sSql, "$5$", "0", sCompare: true);
+                    sSql = Replace(sSql, "$1$", sPermName.gs2Sql(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$2$", sDiv.glCInt(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$4$", sType.glCInt(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$5$", "0", bBinaryMode: true);
                     // The compare values are quoted because they are text columns, unlike the
                     // numeric CompareType.
-                    sSql = Replace(sSql, "$6$", "'" + "0" + "'", sCompare: true);
-                    sSql = Replace(sSql, "$7$", "'" + "0" + "'", sCompare: true);
+                    sSql = Replace(sSql, "$6$", "'" + "0" + "'", bBinaryMode: true);
+                    sSql = Replace(sSql, "$7$", "'" + "0" + "'", bBinaryMode: true);
                     
                     return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0);
                 }
@@ -463,10 +463,10 @@ namespace dorraDor.FrontendSystem.Permission
                 else
                 {
                     sSql = "INSERT tsSecDivisionPermissionUsers (DivisionNr,UserName,UserType,UserRight) VALUES ($1$,$2$,$3$,$4$)";
-                    sSql = Replace(sSql, "$1$", sTmp.glCInt(), sCompare: true);
-                    sSql = Replace(sSql, "$2$", sUserIni.gs2Sql(), sCompare: true);
-                    sSql = Replace(sSql, "$3$", sType.glCInt(), sCompare: true);
-                    sSql = Replace(sSql, "$4$", "0", sCompare: true);
+                    sSql = Replace(sSql, "$1$", sTmp.glCInt(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$2$", sUserIni.gs2Sql(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$3$", sType.glCInt(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$4$", "0", bBinaryMode: true);
                     
                     return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0);
                 }
@@ -503,10 +503,10 @@ namespace dorraDor.FrontendSystem.Permission
                 else
                 {
                     sSql = "INSERT tsSecYearPermissionUsers (FinancialYear,UserName,UserType,UserRight) VALUES ($1$,$2$,$3$,$4$)";
-                    sSql = Replace(sSql, "$1$", sTmp.glCInt(), sCompare: true);
-                    sSql = Replace(sSql, "$2$", sUserIni.gs2Sql(), sCompare: true);
-                    sSql = Replace(sSql, "$3$", sType.glCInt(), sCompare: true);
-                    sSql = Replace(sSql, "$4$", "0",sCompare:true);
+                    sSql = Replace(sSql, "$1$", sTmp.glCInt(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$2$", sUserIni.gs2Sql(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$3$", sType.glCInt(), bBinaryMode: true);
+                    sSql = Replace(sSql, "$4$", "0",bBinaryMode: true);
 
                     return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0);
                 }
@@ -557,22 +557,22 @@ namespace dorraDor.FrontendSystem.Permission
                 switch (sRight)
                 {
                     case "Read":
-                        sSql = Replace(sSql, "$1$", "UserRightRead=" + sStatus.glCInt(), sCompare: true);
+                        sSql = Replace(sSql, "$1$", "UserRightRead=" + sStatus.glCInt(), bBinaryMode: true);
                         break;
                     case "Update":
-                        sSql = Replace(sSql, "$1$", "UserRightUpdate=" + sStatus.glCInt(), sCompare: true);
+                        sSql = Replace(sSql, "$1$", "UserRightUpdate=" + sStatus.glCInt(), bBinaryMode: true);
                         break;
                     case "Insert":
-                        sSql = Replace(sSql, "$1$", "UserRightInsert=" + sStatus.glCInt(), sCompare: true);
+                        sSql = Replace(sSql, "$1$", "UserRightInsert=" + sStatus.glCInt(), bBinaryMode: true);
                         break;
                     case "Delete":
-                        sSql = Replace(sSql, "$1$", "UserRightDelete=" + sStatus.glCInt(), sCompare: true);
+                        sSql = Replace(sSql, "$1$", "UserRightDelete=" + sStatus.glCInt(), bBinaryMode: true);
                         break;
                 }
 
-                sSql = Replace(sSql, "$5$", sPermName.gs2Sql(), sCompare: true);
-                sSql = Replace(sSql, "$6$", sDivNr.glCInt(), sCompare: true);
-                sSql = Replace(sSql, "$7$", sUserName.gs2Sql(), sCompare: true);
+                sSql = Replace(sSql, "$5$", sPermName.gs2Sql(), bBinaryMode: true);
+                sSql = Replace(sSql, "$6$", sDivNr.glCInt(), bBinaryMode: true);
+                sSql = Replace(sSql, "$7$", sUserName.gs2Sql(), bBinaryMode: true);
                 
                 return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0);
 
@@ -607,21 +607,21 @@ namespace dorraDor.FrontendSystem.Permission
                 switch (UCase(sRight))
                 {
                     case "NOTSET":
-                        sSql = Replace(sSql, "$1$", "0", sCompare: true);
+                        sSql = Replace(sSql, "$1$", "0", bBinaryMode: true);
                         break;
                     case "ALL":
-                        sSql = Replace(sSql, "$1$", "1", sCompare: true);
+                        sSql = Replace(sSql, "$1$", "1", bBinaryMode: true);
                         break;
                     case "FORBIDDEN":
-                        sSql = Replace(sSql, "$1$", "2", sCompare: true);
+                        sSql = Replace(sSql, "$1$", "2", bBinaryMode: true);
                         break;
                     case "READONLY":
-                        sSql = Replace(sSql, "$1$", "3", sCompare: true);
+                        sSql = Replace(sSql, "$1$", "3", bBinaryMode: true);
                         break;
                 }
 
-                sSql = Replace(sSql, "$2$", sDivNr.glCInt(), sCompare: true);
-                sSql = Replace(sSql, "$3$", sUserName.gs2Sql(), sCompare: true);
+                sSql = Replace(sSql, "$2$", sDivNr.glCInt(), bBinaryMode: true);
+                sSql = Replace(sSql, "$3$", sUserName.gs2Sql(), bBinaryMode: true);
 
                 return (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0);
 
@@ -655,7 +655,7 @@ namespace dorraDor.FrontendSystem.Permission
                 // Replacing "Entity_" with "EntityMethod_" turns "Entity_Orders" into the prefix
                 // "EntityMethod_Orders" of its method rows.
                 if (InStr(1, sPermName, "Entity_") > 0)
-                    sSql = "UPDATE " + sTableName + "  SET UserRight=$1$  WHERE DivisionNr=$2$  AND UserName=$3$ AND (PermissionName=$4$ OR PermissionName LIKE " + (Replace(sPermName, "Entity_", "EntityMethod_", sCompare: true) + "%").gs2Sql() + " )";
+                    sSql = "UPDATE " + sTableName + "  SET UserRight=$1$  WHERE DivisionNr=$2$  AND UserName=$3$ AND (PermissionName=$4$ OR PermissionName LIKE " + (Replace(sPermName, "Entity_", "EntityMethod_", bBinaryMode: true) + "%").gs2Sql() + " )";
                 else if (InStr(1, sPermName, "WorkPlace_") > 0)
                     sSql = "UPDATE " + sTableName + "  SET UserRight=$1$  WHERE DivisionNr=$2$  AND UserName=$3$ AND (PermissionName=$4$ OR PermissionName LIKE " + (sPermName + "_%").gs2Sql() + ")";
                 else
@@ -664,23 +664,23 @@ namespace dorraDor.FrontendSystem.Permission
                 switch (UCase(sRight))
                 {
                     case "NOTSET":
-                        sSql = Replace(sSql, "$1$", "0", sCompare: true);
+                        sSql = Replace(sSql, "$1$", "0", bBinaryMode: true);
                         break;
                     case "OK":
-                        sSql = Replace(sSql, "$1$", 1, sCompare: true);
+                        sSql = Replace(sSql, "$1$", 1, bBinaryMode: true);
                         break;
                     case "FORBIDDEN":
-                        sSql = Replace(sSql, "$1$", 2, sCompare: true);
+                        sSql = Replace(sSql, "$1$", 2, bBinaryMode: true);
                         break;
                     // Any unrecognised right value falls back to 0, the same as not set.
                     default:
-                        sSql = Replace(sSql, "$1$", 0, sCompare: true);
+                        sSql = Replace(sSql, "$1$", 0, bBinaryMode: true);
                         break;
                 }
 
-                sSql = Replace(sSql, "$2$", sDivNr.glCInt(), sCompare: true);
-                sSql = Replace(sSql, "$3$", sUserName.gs2Sql(), sCompare: true);
-                sSql = Replace(sSql, "$4$", sPermName.gs2Sql(), sCompare: true);
+                sSql = Replace(sSql, "$2$", sDivNr.glCInt(), bBinaryMode: true);
+                sSql = Replace(sSql, "$3$", sUserName.gs2Sql(), bBinaryMode: true);
+                sSql = Replace(sSql, "$4$", sPermName.gs2Sql(), bBinaryMode: true);
 
                 return DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0;
 
@@ -722,23 +722,23 @@ namespace dorraDor.FrontendSystem.Permission
                 {
                     case "COMPVAL":
                         sStatus = oNode.selectSingleNode("txt" + sChangedObject + "_" + sUserName).text;
-                        sSql = Replace(sSql, "$1$", "CompareValue", sCompare: true);
+                        sSql = Replace(sSql, "$1$", "CompareValue", bBinaryMode: true);
                         break;
                     case "COMPVAL2":
                         sStatus = oNode.selectSingleNode("txt" + sChangedObject + "_" + sUserName).text;
-                        sSql = Replace(sSql, "$1$", "CompareValue2", sCompare: true);
+                        sSql = Replace(sSql, "$1$", "CompareValue2", bBinaryMode: true);
                         break;
                     case "COMPTYPE":
                         sStatus = oNode.selectSingleNode("cbo" + sChangedObject + "_" + sUserName).text;
-                        sSql = Replace(sSql, "$1$", "CompareType", sCompare: true);
+                        sSql = Replace(sSql, "$1$", "CompareType", bBinaryMode: true);
                         break;
                 }
 
-                sSql = Replace(sSql, "$2$", sDivNr.glCInt(), sCompare: true);
-                sSql = Replace(sSql, "$3$", sUserName.gs2Sql(), sCompare: true);
-                sSql = Replace(sSql, "$4$", sPermName.gs2Sql(), sCompare: true);
+                sSql = Replace(sSql, "$2$", sDivNr.glCInt(), bBinaryMode: true);
+                sSql = Replace(sSql, "$3$", sUserName.gs2Sql(), bBinaryMode: true);
+                sSql = Replace(sSql, "$4$", sPermName.gs2Sql(), bBinaryMode: true);
                 // The value is always written as quoted text, including CompareType.
-                sSql = Replace(sSql, "$5$", sStatus.gs2Sql(), sCompare: true);
+                sSql = Replace(sSql, "$5$", sStatus.gs2Sql(), bBinaryMode: true);
 
                 return DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0;
 
@@ -772,21 +772,21 @@ namespace dorraDor.FrontendSystem.Permission
                 switch (UCase(sRight))
                 {
                     case "NOTSET":
-                        sSql = Replace(sSql, "$1$", 0, sCompare: true);
+                        sSql = Replace(sSql, "$1$", 0, bBinaryMode: true);
                         break;
                     case "ALL":
-                        sSql = Replace(sSql, "$1$", 1, sCompare: true);
+                        sSql = Replace(sSql, "$1$", 1, bBinaryMode: true);
                         break;
                     case "FORBIDDEN":
-                        sSql = Replace(sSql, "$1$", 2, sCompare: true);
+                        sSql = Replace(sSql, "$1$", 2, bBinaryMode: true);
                         break;
                     case "READONLY":
-                        sSql = Replace(sSql, "$1$", 3, sCompare: true);
+                        sSql = Replace(sSql, "$1$", 3, bBinaryMode: true);
                         break;
                 }
 
-                sSql = Replace(sSql, "$2$", sPermName.glCInt(), sCompare: true);
-                sSql = Replace(sSql, "$3$", sUserName.gs2Sql(), sCompare: true);
+                sSql = Replace(sSql, "$2$", sPermName.glCInt(), bBinaryMode: true);
+                sSql = Replace(sSql, "$3$", sUserName.gs2Sql(), bBinaryMode: true);
 
                 return DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0;
             }

@@ -1,6 +1,7 @@
 using System;
 using dorrador.FrontendSystem.AspTools;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;

@@ -70,6 +70,8 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
         Public sUserInitals As String = ""
         Public bUseContextTranslation As Boolean
         Public bUseScript As Boolean = True
+        ''' <summary>The page is built without its FORM tag (a site rendered into a mail).</summary>
+        Public bNoFormTag As Boolean
 
         Public ReadOnly Property wfCacheWebPageRoot() As String
             Get
@@ -80,6 +82,36 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
         ''' <summary>Links set for the next gsGetLink: status ID to value.</summary>
         Friend colLinkStatus As New DynamicObject
         Friend colLinks As New dorrador.Sys.Tools.Collection
+    End Class
+
+    ''' <summary>A posted form field (oInfo.colFormParameter, keyed by its name) with all values posted under that name.</summary>
+    Public Class ASPCMSParameter
+        Public sKey As String
+        Public asValues() As String
+
+        Public Sub New(ByVal sKey As String, ByVal asValues() As String)
+            Me.sKey = sKey
+            Me.asValues = If(asValues, New String() {})
+        End Sub
+
+        Public ReadOnly Property sFirstValue() As String
+            Get
+                Return If(asValues.Length = 0, "", asValues(0))
+            End Get
+        End Property
+
+        Public ReadOnly Property sValue() As String
+            Get
+                Return String.Join(",", asValues)
+            End Get
+        End Property
+
+        ''' <summary>True when every value posted under the name is the same (a password and its repetition).</summary>
+        Public ReadOnly Property bValuesEqual() As Boolean
+            Get
+                Return asValues.All(Function(s) s = sFirstValue)
+            End Get
+        End Property
     End Class
 
     Public Enum wfEnumAlternativeMode

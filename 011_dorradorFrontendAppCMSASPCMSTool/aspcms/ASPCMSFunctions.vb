@@ -22,8 +22,8 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
             Return oInfo.oCMSInfos.sProp("Status" & sKey, "")
         End Function
 
-        Public Function glStatusGetValue(ByVal oInfo As ASPCMSInfo, ByVal lStatusID As Integer) As Integer
-            Return glCInt(gsStatusGetValue(oInfo, lStatusID))
+        Public Function glStatusGetValue(ByVal oInfo As ASPCMSInfo, ByVal lStatusID As Integer, Optional ByVal bLinkValue As Boolean = False) As Integer
+            Return glCInt(gsStatusGetValue(oInfo, lStatusID, bLinkValue))
         End Function
 
         Public Function gbStatusSetValue(ByVal oInfo As ASPCMSInfo, ByVal lStatusID As Integer, ByVal vntValue As Object) As Boolean

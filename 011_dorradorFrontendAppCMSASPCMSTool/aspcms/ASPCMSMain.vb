@@ -19,6 +19,28 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
         End Function
 
         Public Shared Function gsGetPage(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ByVal lGroupID As Integer) As String
+            If oInfo.oRequest IsNot Nothing AndAlso oInfo.colFormParameter.Count = 0 Then
+                For Each sKey As String In oInfo.oRequest.Form.AllKeys
+                    If sKey IsNot Nothing Then oInfo.colFormParameter.Add(New ASPCMSParameter(sKey, oInfo.oRequest.Form.GetValues(sKey)), sKey)
+                Next
+            End If
+            Return msBuildPage(oInfo, lSiteID, lGroupID, True)
+        End Function
+
+        ''' <summary>A site rendered on its own (e.g. as a mail body) within the current page, without the add-ins (bNoAddIns); oInfo's site and group stay as they were.</summary>
+        Public Function gsGetCMSDirekt(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ByVal lGroupID As Integer, Optional ByVal bNoAddIns As Boolean = False) As String
+            Dim lOldSite As Integer = oInfo.lSiteID, lOldGroup As Integer = oInfo.lGroupID, lOldType As Integer = oInfo.lCurrentSiteTypeID
+            Dim lOldFormat As Integer = oInfo.lCurrentFormatID, sOldTree As String = oInfo.sGroupTree, sOldTransfer As String = oInfo.sTransferHTML
+            oInfo.sTransferHTML = ""
+            Try
+                Return msBuildPage(oInfo, lSiteID, lGroupID, Not bNoAddIns)
+            Finally
+                oInfo.lSiteID = lOldSite : oInfo.lCurrentSiteID = lOldSite : oInfo.lGroupID = lOldGroup : oInfo.lCurrentGroupID = lOldGroup
+                oInfo.lCurrentSiteTypeID = lOldType : oInfo.lCurrentFormatID = lOldFormat : oInfo.sGroupTree = sOldTree : oInfo.sTransferHTML = sOldTransfer
+            End Try
+        End Function
+
+        Private Shared Function msBuildPage(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ByVal lGroupID As Integer, ByVal bRunAddIns As Boolean) As String
             Dim rs As Recordset
             Dim oAddIn As ICMSAddin
             Dim sHTML As String = ""
@@ -27,13 +49,18 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
             If rs.EOF Then Throw New wfAppException("Seite " & lSiteID & " ist nicht bekannt.")
             oInfo.lSiteID = lSiteID : oInfo.lCurrentSiteID = lSiteID
             oInfo.lGroupID = lGroupID : oInfo.lCurrentGroupID = lGroupID
+            oInfo.sGroupTree = DataMethods.gsGetDBValuePQ(oInfo.oClientInfo, "SiteGroupTree", "tdCMSSiteGroups", "SiteGroupID=@ID", New QueryParams("ID", lGroupID))
             oInfo.lCurrentSiteTypeID = rs("SiteTypeID").lValue
             oInfo.lCurrentFormatID = rs("FormatID").lValue
             If oInfo.sLanguage = "" Then oInfo.sLanguage = oInfo.sLanguageInternal
 
-            oAddIn = TryCast(goGetAddIn(oInfo, oInfo.lCurrentSiteTypeID), ICMSAddin)
+            ' The add-in acts on the page's posted form.
+            If bRunAddIns AndAlso oInfo.colFormParameter.Count > 0 Then oAddIn = TryCast(goGetAddIn(oInfo, oInfo.lCurrentSiteTypeID), ICMSAddin)
             If Not oInfo.oSite.bInitSiteType(oInfo, lSiteID, oInfo.lCurrentSiteTypeID) Then Return ""
-            If oAddIn IsNot Nothing AndAlso Not oAddIn.gbRunAction(oInfo, False) Then Return oInfo.sTransferHTML
+            ' An action that did not complete (False) leaves the page built as it is, without the after-run.
+            If oAddIn IsNot Nothing AndAlso Not oAddIn.gbRunAction(oInfo, False) Then oAddIn = Nothing
+            ' An add-in that names another site to go on with (its target site) has that site built.
+            If oInfo.lSiteID <> lSiteID AndAlso oInfo.lSiteID <> 0 Then Return msBuildPage(oInfo, oInfo.lSiteID, oInfo.lGroupID, False)
 
             If rs("LayoutID").lValue <> 0 Then
                 sHTML = oInfo.oSite.sReplaceContent(oInfo, oInfo.oDesign.sGetDesign(oInfo, rs("LayoutID").lValue, oInfo.lCurrentFormatID), lSiteID, lGroupID)
@@ -46,6 +73,12 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
             End If
 
             If oAddIn IsNot Nothing Then oAddIn.gbRunAction(oInfo, True)
+            If Not oInfo.bNoFormTag Then
+                ' The posted form names the layout of its site type class, which the add-ins read back.
+                Dim lClassID As Integer = DataMethods.glGetDBValuePQ(oInfo.oClientInfo, "SiteTypeClassID", "tdCMSSiteTypes", "SiteTypeID=@ID", New QueryParams("ID", oInfo.lCurrentSiteTypeID))
+                If lClassID <> 0 Then sHTML = "<INPUT TYPE=""HIDDEN"" NAME=""FormSiteTypeClass" & lClassID & """ VALUE=""" & rs("LayoutID").lValue & """>" & sHTML
+                sHTML = "<FORM METHOD=""POST"" ACTION=""" & ASPCMSFunctions.gsActionCMS(oInfo, lSiteID, lGroupID, oInfo.bSSL) & """>" & sHTML & "</FORM>"
+            End If
             Return oInfo.sASPInclude & sHTML & oInfo.sTransferHTML
         End Function
     End Class

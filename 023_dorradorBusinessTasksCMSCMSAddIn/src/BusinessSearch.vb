@@ -313,7 +313,7 @@ Public Class BusinessSearch
                 End If
 
                 'Alle Definitionen nach OrderIndex Sortieren
-                BasicFunctions.gbCollectionSort(oCollection, "OrderIndex", wfEnumCollectionSortType.wfSortLong, wfEnumCollectionSortDirection.wfSortAscending)
+                BasicFunctions.gbCollectionSort(oCollection, "OrderIndex", wfEnumCollectionSortType.IntSort, wfEnumCollectionSortDirection.Ascending)
 
                 'Die Auflistung in die Parameter übertragen
                 oParams.Prop("PageCollection") = oCollection
@@ -398,7 +398,7 @@ Public Class BusinessSearch
                 End If
 
                 'Alle Definitionen nach OrderIndex Sortieren
-                BasicFunctions.gbCollectionSort(oCollection, "OrderIndex", wfEnumCollectionSortType.wfSortLong, wfEnumCollectionSortDirection.wfSortAscending)
+                BasicFunctions.gbCollectionSort(oCollection, "OrderIndex", wfEnumCollectionSortType.IntSort, wfEnumCollectionSortDirection.Ascending)
 
                 'Die Auflistung in die Parameter übertragen
                 oParams.Prop("ContentCollection") = oCollection
@@ -468,7 +468,7 @@ Public Class BusinessSearch
                 End If
 
                 'Alle Definitionen nach OrderIndex Sortieren
-                BasicFunctions.gbCollectionSort(oCollection, "OrderIndex", wfEnumCollectionSortType.wfSortLong, wfEnumCollectionSortDirection.wfSortAscending)
+                BasicFunctions.gbCollectionSort(oCollection, "OrderIndex", wfEnumCollectionSortType.IntSort, wfEnumCollectionSortDirection.Ascending)
 
                 'Die Auflistung in die Parameter übertragen
                 oParams.Prop("DefinitionCollection") = oCollection

@@ -38,7 +38,8 @@ Public Class BestSellerPage
 
         With oBestseller
             ' A content ID without a bestseller record stops rendering with an exception.
-            If Not .gbInit(Info.oClientInfo, "*", "tdCMSBestseller", "ContentID=" & gsCStr(lContentID)) Then Throw New Exception()
+            Dim rsRow As Sys.Data.Recordset = grsGetDBRecordset(Info.oClientInfo, "*", "tdCMSBestseller", "ContentID=" & gsCStr(lContentID))
+            If rsRow.EOF OrElse Not Sys.Data.DynamicObjectTools.gbInit(oBestseller, rsRow) Then Throw New Exception()
 
             ' Catalog IDs are stored separated by semicolons but go into an SQL IN list, which
             ' needs commas.

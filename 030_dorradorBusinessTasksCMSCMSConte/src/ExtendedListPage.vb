@@ -646,7 +646,7 @@ Public Class ExtendedListPage
             If lCount = 0 Then
                 oInfoI.oCMSInfos.Prop("List_Pages_" & lGlobalSiteTypeID) = 1
             Else
-                oInfoI.oCMSInfos.Prop("List_Pages_" & lGlobalSiteTypeID) = gcRound(lCount / lShowRecords)
+                oInfoI.oCMSInfos.Prop("List_Pages_" & lGlobalSiteTypeID) = gcRound(CDec(lCount / lShowRecords), 0, wfEnumRoundMode.wfRoundModeUp)
             End If
 
             'Returnstring aufbauen

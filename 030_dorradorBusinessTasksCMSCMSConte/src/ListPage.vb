@@ -643,7 +643,7 @@ Public Class ListPage
             oInfoInt.oCMSInfos.Prop("List_Pages_" & lOriginalSiteTypeID) = 1
         Else
             ' Rounds up, e.g. 25 rows at 10 per page gives 3 pages.
-            oInfoInt.oCMSInfos.Prop("List_Pages_" & lOriginalSiteTypeID) = gcRound(lRowCount / lPageSize, 0, wfEnumRoundMode.wfRoundModeUp)
+            oInfoInt.oCMSInfos.Prop("List_Pages_" & lOriginalSiteTypeID) = gcRound(CDec(lRowCount / lPageSize), 0, wfEnumRoundMode.wfRoundModeUp)
         End If
 
         sHTML = oFS.sString

@@ -66,7 +66,7 @@ Public Class ShoppingCartInfoPage
 
             lShoppingCartPositions = ShoppingCartFunctions.glGetPositions(oCMSInfo.oClientInfo, lStatus, 1)
             cCartSum = ShoppingCartFunctions.gcGetShoppingCartSum(oCMSInfo.oClientInfo, lStatus, False)
-            sCartSum = DataTypeFunctions.gsFormatNumber(cCartSum)
+            sCartSum = DataTypeFunctions.gsFormatNumber(cCartSum, 2)
             lCustomer = ShoppingCartFunctions.glGetCustomerID(oCMSInfo.oClientInfo)
             oShoppingCart.Prop("CurrSign") = DataMethods.gsGetDBValue(oCMSInfo.oClientInfo, _
                 "CurrSign", "tdCurrencies cr INNER JOIN tdCustomers c ON c.CurrencyUnit=cr.CurrUnit", _

@@ -241,14 +241,14 @@ Public Class PageNavigation
         lMaxCount = loRs.Fields("MaxCount").lValue
         ' The window is centred on the current page: with page 5 and MaxCount 4, 5 - 2 = 3
         ' gives lFrom 3, and 5 + 2 - 1 = 6 gives lTo 6, so pages 3 to 6 are offered.
-        lFrom = glCInt(gcRound(gcCCur(lCurrentPage - (lMaxCount / 2)), 0, wfEnumRoundMode.wfRoundNormal))
+        lFrom = glCInt(gcRound(gcCCur(lCurrentPage - (lMaxCount / 2)), 0, wfEnumRoundMode.wfRoundModeNormal))
         ' Near the start the window is anchored at page 1 and keeps its full width: page 1
         ' with MaxCount 4 gives 1 to 4.
         If lFrom <= 0 Then
             lFrom = 1
             lTo = lFrom + (lMaxCount - 1)
         Else
-            lTo = glCInt(gcRound(gcCCur(lCurrentPage + (lMaxCount / 2) - 1), 0, wfEnumRoundMode.wfRoundNormal))
+            lTo = glCInt(gcRound(gcCCur(lCurrentPage + (lMaxCount / 2) - 1), 0, wfEnumRoundMode.wfRoundModeNormal))
         End If
         ' Near the end the window is shifted left so it still holds MaxCount pages: 7 pages,
         ' current 7, MaxCount 4 first gives 5 to 8, then 4 to 7.

@@ -52,7 +52,7 @@ Public Class RSSFeed : Implements wfICMSContentTypes.ICMSContentTypeClass
 
 
             rs = DataMethods.grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tdCMSRSSFeeds", "ContentID=" & lContentID, "", "", _
-             PublicEnums.wfEnumDataSources.wfDataSourceData)
+             Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 
             If Not rs.EOF Then

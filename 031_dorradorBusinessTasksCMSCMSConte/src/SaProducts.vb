@@ -39,7 +39,7 @@ Public Class GroupMenuPage
                                                           "ContentID=" & lContentID, _
                                                           "", _
                                                           "", _
-                                                          DATASOURCE_DATA)
+                                                          wfEnumDataSources.wfDataSourceData)
 
             If Not oRs.EOF Then
                 sParamHierarchieGroup = oRs.Fields("EntityGroup").sValue
@@ -199,14 +199,14 @@ Public Class GroupMenuPage
                                   "tdCMSLayouts inner join tdCMSSiteTypes on tdCMSLayouts.SiteTypeID = tdCMSSiteTypes.SiteTypeID", _
                                   "LayoutID = " & lLayoutID, _
                                   0, _
-                                  DATASOURCE_DATA)
+                                  wfEnumDataSources.wfDataSourceData)
 
 
         ' The entity definition supplies the table, key column, key type, path column and text
         ' columns used below.
         oTreeRs = grsGetDBRecordset(oInfo.oClientInfo, "*", "tsEntities", _
                                     "EntityName=" & gsStr2Sql(sTreeEntity), _
-                                    "", "", DATASOURCE_SYSTEM)
+                                    "", "", wfEnumDataSources.wfDataSourceSystem)
 
         sLevelIndexFieldId = oTreeRs.Fields("ExternalIndexField").sValue
         sGroupWhere = oTreeRs.Fields("GroupTreeField").sValue
@@ -229,9 +229,9 @@ Public Class GroupMenuPage
                 Case 0
                     ' Key type 0 is quoted as text. Key type 1 goes through CLng(Val()), so a
                     ' non-numeric ID becomes 0.
-                    sHierarchieGroup = gsGetDBValue(oInfo.oClientInfo, sGroupWhere, sOrderByTable, sDBIndexField & "=" & gsStr2Sql(sActGroupID), "", DATASOURCE_DATA)
+                    sHierarchieGroup = gsGetDBValue(oInfo.oClientInfo, sGroupWhere, sOrderByTable, sDBIndexField & "=" & gsStr2Sql(sActGroupID), "", wfEnumDataSources.wfDataSourceData)
                 Case 1
-                    sHierarchieGroup = gsGetDBValue(oInfo.oClientInfo, sGroupWhere, sOrderByTable, sDBIndexField & "=" & CStr(CLng(Val(sActGroupID))), "", DATASOURCE_DATA)
+                    sHierarchieGroup = gsGetDBValue(oInfo.oClientInfo, sGroupWhere, sOrderByTable, sDBIndexField & "=" & CStr(CLng(Val(sActGroupID))), "", wfEnumDataSources.wfDataSourceData)
             End Select
             sActualParent = sHierarchieGroup
             sHierarchieGroup = sHierarchieGroup & CSNEXTLEVEL
@@ -242,9 +242,9 @@ Public Class GroupMenuPage
         If sActGroupID <> "" Then
             Select Case iDBIndexFieldType
                 Case 0
-                    sBaseParent = gsGetDBValue(oInfo.oClientInfo, sGroupWhere, sOrderByTable, sDBIndexField & "=" & gsStr2Sql(sBaseGroupID), "", DATASOURCE_DATA)
+                    sBaseParent = gsGetDBValue(oInfo.oClientInfo, sGroupWhere, sOrderByTable, sDBIndexField & "=" & gsStr2Sql(sBaseGroupID), "", wfEnumDataSources.wfDataSourceData)
                 Case 1
-                    sBaseParent = gsGetDBValue(oInfo.oClientInfo, sGroupWhere, sOrderByTable, sDBIndexField & "=" & CStr(CLng(Val(sBaseGroupID))), "", DATASOURCE_DATA)
+                    sBaseParent = gsGetDBValue(oInfo.oClientInfo, sGroupWhere, sOrderByTable, sDBIndexField & "=" & CStr(CLng(Val(sBaseGroupID))), "", wfEnumDataSources.wfDataSourceData)
             End Select
 
 
@@ -432,7 +432,7 @@ Public Class ImageListPage
                                                  "ContentID=" & lContentID, _
                                                  "", _
                                                  "", _
-                                                 DATASOURCE_DATA)
+                                                 wfEnumDataSources.wfDataSourceData)
 
             Try
                 If Not oAttributeListRS.EOF Then
@@ -495,7 +495,7 @@ Public Class ImageListPage
                                     sFromClause, _
                                     sRecordCount, _
                                     "*", _
-                                    DATASOURCE_DATA)
+                                    wfEnumDataSources.wfDataSourceData)
 
             oDocListRS = grsGetDBRecordsetPage(oCMSInfo.oClientInfo, _
                                    iStart, _
@@ -505,7 +505,7 @@ Public Class ImageListPage
                                    sRecordCount, _
                                    "", _
                                    sOrderClause, _
-                                   DATASOURCE_DATA)
+                                   wfEnumDataSources.wfDataSourceData)
 
             oFastStr.bAppend("<TABLE BORDER=0 CELLSPACING=2 CELLPADDING=2 " & sFormat & " height=100% width=100% >")
             For iLoopRow = 1 To iRows
@@ -533,7 +533,7 @@ Public Class ImageListPage
                                 oCMSInfo.oClientInfo.oClientProperties.sCurrentDatabase(True) & _
                                 "/" & _
                                 gsGetDBValue(oCMSInfo.oClientInfo, "DocumentPath", "tdDocuments", "DocumentID=" & _
-                                                                 CStr(oDocListRS.Item("DocumentIDAdd").lValue), "", DATASOURCE_DATA) & _
+                                                                 CStr(oDocListRS.Item("DocumentIDAdd").lValue), "", wfEnumDataSources.wfDataSourceData) & _
                                                                  """"
 
                         oFastStr.bAppend("<A " & sLink & """" & sLinkAddProperty & ">")

@@ -7,6 +7,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
+using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 namespace dorrador.BusinessTasks.Reporting.CMS
 {
 	public class CMSEntry  : IRptInterface
@@ -75,7 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			string Order = string.Empty;
 			string Clause = string.Empty;
 			int chkWithContacts = 0;
-			PageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+			PageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			chkWithContacts = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "chkWithContacts", "0"));
 			Order = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
 			// This strips every character except word characters, dots, commas, whitespace and
@@ -107,20 +108,20 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 				{
 					rsSub.AddNew();
 					foreach (Field fld in rsReturn.Fields)
-						rsSub.Fields[fld.Index].Value = fld.Value;
+						rsSub.get_Fields(fld.Index).Value = fld.Value;
 					SQL = "SELECT ContactNumber,Matchcode FROM tdContacts WHERE AddressID=$01 AND $02 ORDER BY ContactNumber";
-					SQL = dorrador.Sys.Tools.StringFunctions.Replace(SQL, "$01", rsReturn.Fields["EntityAddresses"].sValue, true);
+					SQL = dorrador.Sys.Tools.StringFunctions.Replace(SQL, "$01", rsReturn.get_Fields("EntityAddresses").sValue, true);
 					SQL = dorrador.Sys.Tools.StringFunctions.Replace(SQL, "$02", "(InActive=0 AND CMSEntry=-1)", true);
-					Recordset rsSubContact = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, SQL, PublicEnums.wfEnumDataSources.wfDataSourceData);
+					Recordset rsSubContact = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, SQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					while (!(rsSubContact.EOF ))
 					{
 						rsSub.AddNew();
 						// Contact rows leave the address columns empty. Column 2 gets a marker in
 						// the Wingdings 3 font, column 3 gets "number, matchcode", and column 4 is
 						// always "Ja" because only active portal contacts are selected.
-						rsSub.Fields[2].Value = "<FONT Face=\"Wingdings 3\">9</FONT><I></I>";
-						rsSub.Fields[3].Value = rsSubContact.Fields[0].sValue + ", " + rsSubContact.Fields[1].sValue;
-						rsSub.Fields[4].Value = Translate[1];
+						rsSub.get_Fields(2).Value = "<FONT Face=\"Wingdings 3\">9</FONT><I></I>";
+						rsSub.get_Fields(3).Value = rsSubContact.get_Fields(0).sValue + ", " + rsSubContact.get_Fields(1).sValue;
+						rsSub.get_Fields(4).Value = Translate[1];
 						rsSubContact.MoveNext();
 					
 					}
@@ -156,10 +157,10 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 				retval.gAddItem("", PublicEnums.wfEnumAligns.AlignRight, "");
 			}	
 			retval.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.AlignRight, "");
-			lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdAddresses a", dorrador.Sys.Tools.StringFunctions.Replace(Clause, "$01", "a.", true), "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
+			lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdAddresses a", dorrador.Sys.Tools.StringFunctions.Replace(Clause, "$01", "a.", true), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// With contacts, the total is addresses plus contacts.
 			if (chkWithContacts == -1)
-				lCount += dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdContacts c LEFT JOIN tdAddresses a ON a.AddressID=c.AddressID", dorrador.Sys.Tools.StringFunctions.Replace(Clause, "$01", "c.", true), "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				lCount += dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdContacts c LEFT JOIN tdAddresses a ON a.AddressID=c.AddressID", dorrador.Sys.Tools.StringFunctions.Replace(Clause, "$01", "c.", true), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			retval.gAddItem(DataTypeFunctions.gsCStr(lCount), PublicEnums.wfEnumAligns.AlignRight, "");
 			return retval;
 		}
@@ -172,8 +173,8 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			int count = 0;
 			string Clause = "(InActive=0 AND CMSEntry=-1)";
 			Clause = DataTools.gsClauseAnd(Clause, msGetClauseBody(oClientInfo, sParams, 0));
-			retCount = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
-			count = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdAddresses a", Clause, "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
+			retCount = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+			count = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdAddresses a", Clause, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// Ceiling division: 45 addresses at page size 20 give 44/20+1 = 3 pages, and no rows
 			// give 0 pages. Only addresses with portal access themselves are counted here.
 			if (count > 0)

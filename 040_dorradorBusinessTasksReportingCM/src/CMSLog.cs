@@ -8,6 +8,7 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
+using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 namespace dorrador.BusinessTasks.Reporting.CMS
 {
 	public class CMSLog : IRptInterface
@@ -38,7 +39,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			try
 			{
 				// The time column is formatted as a date.
-				retval.gAddItem("120", "Zeit", PublicEnums.wfEnumAligns.AlignLeft,"",PublicEnums.wfEnumFormat.Date );
+				retval.gAddItem("120", "Zeit", PublicEnums.wfEnumAligns.AlignLeft,"",(int)PublicEnums.wfEnumStyles.wfStyleDateTime );
 				retval.gAddItem("150", "Seite", PublicEnums.wfEnumAligns.AlignLeft);
 				retval.gAddItem("200", "Gruppe", PublicEnums.wfEnumAligns.AlignLeft);
 				retval.gAddItem("120", "Detail", PublicEnums.wfEnumAligns.AlignLeft);
@@ -61,7 +62,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 		//===================================================================================
 		public Recordset grsGetRptBody (ClientInfo oClientInfo, string sParams, int lPage)
 		{
-			int iPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+			int iPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			// The HIDDEN columns carry log types and the log value, used only to fill Detail
 			// below. Detail is cast to NVARCHAR(255) so the column can hold the descriptions
 			// written into it.
@@ -77,16 +78,16 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			// Sort text that does not match the column-list pattern is dropped entirely.
 			if (!Regex.IsMatch(strOrder, OrderListPattern, RegexOptions.IgnoreCase))
 				strOrder = string.Empty;
-			Recordset rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, iPageSize, strFields, strTables, strClause, "", strOrder, PublicEnums.wfEnumDataSources.wfDataSourceData);
+			Recordset rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, iPageSize, strFields, strTables, strClause, "", strOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!(rs.EOF))
 			{
 				//fill detail
 				if (rs["HIDDENLogValue"].sValue.bIsNotNullOrEmpty())
 				{
 					if (rs["HIDDENSiteLogtype"].sValue.bIsNotNullOrEmpty())
-						rs["Detail"].Value = dorrador.Sys.Main.Entities.gsGetEntityDesc(oClientInfo, rs["HIDDENSiteLogtype"].sValue, rs["HIDDENLogValue"].sValue, wfEnumEntityDescType.EntityDesc);
+						rs["Detail"].Value = dorrador.Sys.Main.Entities.gsGetEntityDesc(oClientInfo, rs["HIDDENSiteLogtype"].sValue, rs["HIDDENLogValue"].sValue);
 					else if (rs["HIDDENSiteGroupLogtype"].sValue.bIsNotNullOrEmpty())
-						rs["Detail"].Value = dorrador.Sys.Main.Entities.gsGetEntityDesc(oClientInfo, rs["HIDDENSiteGroupLogtype"].sValue, rs["HIDDENLogValue"].sValue, wfEnumEntityDescType.EntityDesc);
+						rs["Detail"].Value = dorrador.Sys.Main.Entities.gsGetEntityDesc(oClientInfo, rs["HIDDENSiteGroupLogtype"].sValue, rs["HIDDENLogValue"].sValue);
 				}
 				rs.MoveNext();
 			}
@@ -108,11 +109,11 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			int retCount = 1;
 			int count = 0;
 			string Clause = msGetClauseBody(oClientInfo, sParams);
-			retCount = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+			retCount = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			// The joins must match the body's table list, since the filter and the row count have
 			// to agree with what the body pages through.
 			count = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdCMSLog " + " left join tdCMSSites on tdcmslog.SiteID=tdcmssites.SiteID " + 
-							" left join tdCMSSiteGroups on tdcmslog.GroupID=tdCMSSiteGroups.SitegroupID", Clause, "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
+							" left join tdCMSSiteGroups on tdcmslog.GroupID=tdCMSSiteGroups.SitegroupID", Clause, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// Ceiling division: 41 rows at page size 20 give 3 pages, and no rows give 0 pages.
 			if (count > 0 )
 				return ((count - 1) / retCount) + 1;

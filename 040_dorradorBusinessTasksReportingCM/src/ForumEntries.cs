@@ -7,6 +7,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
+using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.CMS
 {
@@ -26,7 +27,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 						   "LEFT JOIN tdContacts c ON c.ContactID=fe.ContactID";
 
 			int count = 1;
-			int pageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+			int pageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string filter = msGetClause(oClientInfo, sParams); 
 
 			count = DataMethods.glGetDBCount (oClientInfo, table, filter);
@@ -72,7 +73,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 				retval.gAddItem("100", "Bezeichnung", PublicEnums.wfEnumAligns.AlignLeft, "EntryName");
 				retval.gAddItem("*", "Text", PublicEnums.wfEnumAligns.AlignLeft, "EntryContent");
 				retval.gAddItem("65", "Öffentlich", PublicEnums.wfEnumAligns.AlignLeft, "EntryPublish");
-				retval.gAddItem("135", "Datum", PublicEnums.wfEnumAligns.AlignLeft,"CreationDate",PublicEnums.wfEnumFormat.Date);
+				retval.gAddItem("135", "Datum", PublicEnums.wfEnumAligns.AlignLeft,"CreationDate",(int)PublicEnums.wfEnumStyles.wfStyleDateTime);
 				if (withIP)
 					retval.gAddItem("100", "IP", PublicEnums.wfEnumAligns.AlignLeft, "IP");
 
@@ -96,7 +97,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 				sOrder = string.Empty;
 			string sClause = msGetClause(oClientInfo, sParams);
 			bool withIp = DataTypeFunctions.gbCBool(XmlFunctions.glGetXMLTextValue(sParams, "chkWithIP", 0));
-			int pageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+			int pageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			// SQL spezifisch
 			string fields = "fg.ForumGroupDesc,ft.ForumTopicDesc,a.AddressID As EntityAddresses,a.Matchcode,c.Matchcode,fe.ForumEntryID As EntityCMSForumEntries,fe.EntryName,fe.EntryContent,'' AS EntryPublish,fe.CreationDate,fe.EntryPublish AS HiddenEntryPublish";
@@ -118,9 +119,9 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			Recordset rsdata = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, pageSize, fields, sTable, sClause, string.Empty, sOrder);
 			while(!rsdata.EOF)
 			{
-				// Only Constants.cTrue shows as published. Any other value, including null, shows
+				// Only -1 shows as published. Any other value, including null, shows
 				// "Nein".
-				if (rsdata["HiddenEntryPublish"].lValue == Constants.cTrue)
+				if (rsdata["HiddenEntryPublish"].lValue == -1)
 					rsdata["EntryPublish"].Value = translate[0];
 				else
 					rsdata["EntryPublish"].Value = translate[1];
@@ -168,7 +169,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			retval = DataTools.gsClauseAnd(retval, "fe.CreationDate>=" + DataTools.gsDateTime2Sql(changedFrom), changedFrom != DataTypeFunctions.dtNull);
 			retval = DataTools.gsClauseAnd(retval, "fe.CreationDate<=" + DataTools.gsDateTime2Sql(changedTo), changedTo != DataTypeFunctions.dtNull);
 			// A topic ID of 0 means no topic filter.
-			retval = DataTools.gsClauseAnd(retval, "fe.ForumTopicID=" + forumTopicID.ToString(), forumTopicID != Constants.clngZero);
+			retval = DataTools.gsClauseAnd(retval, "fe.ForumTopicID=" + forumTopicID.ToString(), forumTopicID != 0);
 			// With subgroups, the group's ForumGroupTree value is used as a LIKE prefix, which
 			// matches the group and everything beneath it. If the lookup returns nothing, this
 			// falls back to the exact group filter, which is skipped for ID 0.
@@ -178,10 +179,10 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 				if (!string.IsNullOrEmpty(tree))
 					retval = DataTools.gsClauseAnd(retval, "fg.ForumGroupTree LIKE " + DataTools.gsStr2Sql(tree + "%"));
 				else
-					retval = DataTools.gsClauseAnd(retval, "ft.ForumGroupID=" + forumGroupId.ToString(), forumGroupId != Constants.clngZero);	
+					retval = DataTools.gsClauseAnd(retval, "ft.ForumGroupID=" + forumGroupId.ToString(), forumGroupId != 0);	
 			}
 			else
-				retval = DataTools.gsClauseAnd(retval, "ft.ForumGroupID=" + forumGroupId.ToString(), forumGroupId != Constants.clngZero);
+				retval = DataTools.gsClauseAnd(retval, "ft.ForumGroupID=" + forumGroupId.ToString(), forumGroupId != 0);
 
 			// An empty owner means no owner filter.
 			retval = DataTools.gsClauseAnd(retval, "fg.ForumGroupOwner=" + DataTools.gsStr2Sql(owner), !string.IsNullOrEmpty(owner));

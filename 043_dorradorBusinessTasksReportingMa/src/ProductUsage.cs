@@ -31,7 +31,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
 
 			switch (nInfoString)
 			{
-			case PublicEnums.wfEnumRptInfoStrings.infoGroupCaption:
+			case PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle:
 				string sGroupValue = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
 				string[] sGroupValues = sGroupValue.Split(';');
 

@@ -11,7 +11,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 	/// <summary>
 	/// Diese Klasse enthält Methoden für Gutscheine.
 	/// </summary>
-	public class CouponMethods
+	public partial class CouponMethods
 	{
 
 		#region  Errors

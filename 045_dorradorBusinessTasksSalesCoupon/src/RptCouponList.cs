@@ -2,11 +2,10 @@ using System;
 using wfIRptInterface = dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.PublicEnums;
-using dorrador.Sys.Main.Dictionary;
-using dorrador.Sys.Main.ResourceIds;
-using dorrador.Sys.Main.Settings;
-using dorrador.Sys.Main.Entities;
+using static dorrador.Sys.Main.PublicEnums;
+using static dorrador.Sys.Main.Dictionary;
+using static dorrador.Sys.Main.Settings;
+using static dorrador.Sys.Main.Entities;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 

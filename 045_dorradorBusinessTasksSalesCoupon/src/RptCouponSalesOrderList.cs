@@ -15,10 +15,10 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 	{
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			int lRecords = DataMethods.glGetDBCount(oClientInfo, this.msGetTables(oClientInfo, sParams), this.msGetClause(oClientInfo, sParams), "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
+			int lRecords = DataMethods.glGetDBCount(oClientInfo, this.msGetTables(oClientInfo, sParams), this.msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lRecords > 0)
 			{
-				int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfSettingsPageSizeRecordlist);
+				int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				// Ceiling division in integers: 45 records at a page size of 20 give (45-1)/20+1 =
 				// 3 pages. A count of zero or less is returned unchanged, so an empty result
 				// reports zero pages.
@@ -55,7 +55,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			sFields = sFields + " else  so.OrderSumGross";
 			sFields = sFields + " end) as SumBrutto ";
 
-			rsBody = DataMethods.grsGetDBRecordset(oClientInfo, sFields, this.msGetTables(oClientInfo, sParams), this.msGetClause(oClientInfo, sParams), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+			rsBody = DataMethods.grsGetDBRecordset(oClientInfo, sFields, this.msGetTables(oClientInfo, sParams), this.msGetClause(oClientInfo, sParams), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			// With no row the totals stay at zero, and the sum line below is still written.
 			if (rsBody.RecordCount > 0 )
 			{
@@ -66,19 +66,19 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			// the header (document type, date and representative onward), so the cell count must
 			// follow the header layout.
 			oRptFooter = new clsRptFooter();
-			oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.wfAlignRight);
-			oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.wfAlignRight);
-			oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.wfAlignRight);
-			oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.wfAlignRight);
-			oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.wfAlignRight);
-			oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.wfAlignRight);
+			oRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+			oRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+			oRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+			oRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+			oRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+			oRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 			// The sum line is shown only when the net total is not negative. A negative net total
 			// leaves the footer with just the empty cells.
 			if (dNetto >= 0)
 			{
-				oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Summe Rechnungsbelege:"), PublicEnums.wfEnumAligns.wfAlignRight);
-				oRptFooter.gAddItem(StringFunctions.Format(dNetto, "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
-				oRptFooter.gAddItem(StringFunctions.Format(dBrutto, "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
+				oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Summe Rechnungsbelege:"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+				oRptFooter.gAddItem(StringFunctions.Format(dNetto, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+				oRptFooter.gAddItem(StringFunctions.Format(dBrutto, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 			}
 			return oRptFooter;
 		}
@@ -91,15 +91,15 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 		public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
 		{
 			clsRptHeader oHeader = new clsRptHeader();
-			oHeader.gAddItem("80", "Gutschein", PublicEnums.wfEnumAligns.wfAlignLeft);
-			oHeader.gAddItem("150", "Gutscheincode", PublicEnums.wfEnumAligns.wfAlignLeft);
-			oHeader.gAddItem("80", "Kundennummer", PublicEnums.wfEnumAligns.wfAlignLeft);
-			oHeader.gAddItem("80", "Belegnummer", PublicEnums.wfEnumAligns.wfAlignLeft);
-			oHeader.gAddItem("150", "Belegart", PublicEnums.wfEnumAligns.wfAlignLeft);
-			oHeader.gAddItem("80", "Belegdatum", PublicEnums.wfEnumAligns.wfAlignLeft);
-			oHeader.gAddItem("150", "Vertreter", PublicEnums.wfEnumAligns.wfAlignLeft);
-			oHeader.gAddItem("80", "Belegsumme(Netto)", PublicEnums.wfEnumAligns.wfAlignRight);
-			oHeader.gAddItem("80", "Belegsumme(Brutto)", PublicEnums.wfEnumAligns.wfAlignRight);
+			oHeader.gAddItem("80", "Gutschein", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+			oHeader.gAddItem("150", "Gutscheincode", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+			oHeader.gAddItem("80", "Kundennummer", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+			oHeader.gAddItem("80", "Belegnummer", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+			oHeader.gAddItem("150", "Belegart", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+			oHeader.gAddItem("80", "Belegdatum", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+			oHeader.gAddItem("150", "Vertreter", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+			oHeader.gAddItem("80", "Belegsumme(Netto)", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+			oHeader.gAddItem("80", "Belegsumme(Brutto)", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 			oHeader.gbTranslateDescriptions(oClientInfo);
 			return oHeader;
 		}
@@ -107,7 +107,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 		public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
 			string sFields, sTables, sClause, sOrder;
-			int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfSettingsPageSizeRecordlist);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			sFields = "c.CouponDesc, cn.CouponNumber";
 			sFields = sFields + ",so.CustomerID as EntityCustomers, so.CustomerNumber";
@@ -119,7 +119,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			sClause = this.msGetClause(oClientInfo, sParams);
 			// Sorting is fixed to the booking date. This report reads no sort parameter.
 			sOrder = " so.BookingDate";
-			Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, PublicEnums.wfEnumDataSources.wfDataSourceData);
+			Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			return rsBody;
 		}
 		/// <summary>
@@ -205,11 +205,11 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			return Dictionary.gsTranslate(oClientInfo, "Verkaufsbelege für ") + sValue;
 
 		}
-		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			// When rights are reported as missing and no voucher has been chosen, the message asks
 			// the user to choose one. Every other case gives an empty string.
-			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfInfoStringNotEnoughRights)
+			if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfInfoStringNotEnoughRights)
 
 			{
 				if (XmlFunctions.gsGetXMLText(sParams, "txtCouponID").bIsNullOrEmpty())

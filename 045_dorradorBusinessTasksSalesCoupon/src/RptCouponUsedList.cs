@@ -27,9 +27,9 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 
         }
 
-        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfInfoStringNotEnoughRights)
+            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfInfoStringNotEnoughRights)
             {
                 if (XmlFunctions.gsGetXMLText(sParams, "txtCouponID").bIsNullOrEmpty())
                     return Dictionary.gsTranslate(oClientInfo, "Bitte wählen Sie einen Gutschein aus!");
@@ -41,11 +41,11 @@ namespace dorrador.BusinessTasks.Sales.Coupons
         public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
         {
             clsRptHeader oHeader = new clsRptHeader();
-            oHeader.gAddItem("150", "Nummer", PublicEnums.wfEnumAligns.wfAlignLeft);
-            oHeader.gAddItem("50", "Datum", PublicEnums.wfEnumAligns.wfAlignLeft);
-            oHeader.gAddItem("70", "Adresse", PublicEnums.wfEnumAligns.wfAlignLeft);
-            oHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfAlignLeft);
-            oHeader.gAddItem("150", "Ansprechpartner", PublicEnums.wfEnumAligns.wfAlignLeft);
+            oHeader.gAddItem("150", "Nummer", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+            oHeader.gAddItem("50", "Datum", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+            oHeader.gAddItem("70", "Adresse", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+            oHeader.gAddItem("*", "Kurzbezeichnung", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+            oHeader.gAddItem("150", "Ansprechpartner", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
             oHeader.gbTranslateDescriptions(oClientInfo);
             return oHeader;
         }
@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
         {
 
             string sFields = "CouponNumber, UseDate,  tdAddresses.AddressID AS EntityAddresses, tdAddresses.AddressNumber, tdAddresses.Matchcode  ,tdContacts.Matchcode";
-            int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfSettingsPageSizeRecordlist);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sTables = msGetTables(oClientInfo, sParams);
             string sClause = msGetClause(oClientInfo, sParams);
             // The sort order comes straight from the parameters and becomes part of the SQL text.
@@ -63,7 +63,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
             string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
             if (sOrder != null && !System.Text.RegularExpressions.Regex.IsMatch(sOrder, @"^[A-Za-z0-9_., ]*$"))
                 sOrder = "";
-            Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return rsBody;
 
         }
@@ -80,10 +80,10 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lRecords = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            int lRecords = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lRecords > 0)
             {
-                int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfSettingsPageSizeRecordlist);
+                int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // Ceiling division: 41 records at 20 per page give 3 pages. A count of zero is
                 // returned unchanged.
                 lRecords = (lRecords - 1) / lPageSize + 1;

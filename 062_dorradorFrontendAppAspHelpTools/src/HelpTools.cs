@@ -14,6 +14,7 @@ using dorrador.Sys.Xml;
 
 namespace dorrador.FrontendApp.AspHelpTools
 {
+    using PublicEnums = dorrador.Sys.Data.PublicEnums;
     /// <summary>
     /// Hilfsklasse für Online-Hilfe und Online-Hilfe mit direkten Helpaufruf
     /// </summary>

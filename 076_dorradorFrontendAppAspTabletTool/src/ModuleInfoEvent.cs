@@ -14,6 +14,7 @@ using SF = dorrador.Sys.Tools.StringFunctions;
 
 namespace dorrador.FrontendApp.AspTabletTools
 {
+    using PublicEnums = dorrador.Sys.Data.PublicEnums;
     public class ModuleInfoEvent : ISysEvents2
     {
         public void OnBefore(ClientInfo oClientInfo, string sPublisher, string sEventName, string sParams, object oParam, ref bool bCancel, ref string sMsg)

@@ -4,6 +4,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 namespace dorrador.FrontendApp.AspTabletTools
 {
+    using PublicEnums = dorrador.Sys.Data.PublicEnums;
     public class PageTools
     {
         /// <summary>

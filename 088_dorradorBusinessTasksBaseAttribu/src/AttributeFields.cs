@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
@@ -124,7 +125,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
 
                 // A memo column going to any non-date type is first narrowed to nvarchar(50). Text
                 // longer than that is cut or makes the ALTER fail, and that failure returns false.
-                if (lType1 == DataTypeFunctions.wfEnumDataTypes.wfMEMO
+                if (rs1[0].IsMemo
                     && lType != 3)
                 {
                     sSQL = "ALTER TABLE tdAttributeValues " +

@@ -1,4 +1,5 @@
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 
@@ -24,7 +25,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
 
             // A system lock makes sure only one workplace runs the migration at a time. If the
             // lock is not obtained, this start skips the migration.
-            if (!SysLocks.gbSetSysLock(oClientInfo, PublicEnums.wfEnumSysLockTypes.BUSINESSTASK,
+            if (!SysLocks.gbSetSysLock(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumSysLockTypes.wfSysLockTypeExclusive,
                 "WorkplaceStart", "UpdateAttributes", ref sLockTyp, 1)) return;
 
             if (lState == 0)

@@ -6,13 +6,14 @@ using dorrador.BusinessTasks.Base.Updates;
 using dorrador.Sys.Xml;
 namespace dorrador.BusinessTasks.Base.RestApi
 {
+    using PublicEnums = dorrador.Sys.Data.PublicEnums;
     public class APIUpdate : dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.IBaseUpdate
     {
         /// <summary>
         /// Checks the dialog values of an API connection before saving; any failed check adds an
         /// error and returns false so nothing is stored.
         /// </summary>
-        public bool gbBaseUpdate(ClientInfo oClientInfo, wfIBaseUpdate.BaseUpdateInfo oUpdate)
+        public bool gbBaseUpdate(ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate)
         {
             XmlDocument oXMLDoc = new XmlDocument();
             if (!oXMLDoc.loadXML(oUpdate.sXmlNewValues))

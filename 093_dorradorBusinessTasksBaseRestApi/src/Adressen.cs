@@ -90,15 +90,15 @@ namespace dorrador.BusinessTasks.Base.RestApi
 			else
 			{
 
-				if (oConnectionConfig.bProp("Active", false) == true)
+				if (oConnectionConfig.get_bProp("Active", false) == true)
 				{
 
 					// Addresses with no division, or division 0, stay visible under every division
 					// filter. With DivisionID 3, rows with DivisionNr NULL, 0 or 3 are returned.
-					if (oConnectionConfig.lProp("DivisionID", 0) > 0) sClause = DataTools.gsClauseAnd(sClause, "(a.DivisionNr IS NULL OR a.DivisionNr=0 OR a.DivisionNr=" + oConnectionConfig.lProp("DivisionID").ToString() + ")");
+					if (oConnectionConfig.get_lProp("DivisionID", 0) > 0) sClause = DataTools.gsClauseAnd(sClause, "(a.DivisionNr IS NULL OR a.DivisionNr=0 OR a.DivisionNr=" + oConnectionConfig.get_lProp("DivisionID").ToString() + ")");
 
 					//Einschränkungen auf bestimmte Datensätze
-					string sEntityPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses", oConnectionConfig.sProp("Owner", ""));
+					string sEntityPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses", oConnectionConfig.get_sProp("Owner", ""));
 
 					if (sEntityPermissionClause.bIsNotNullOrEmpty())
 					{

@@ -99,15 +99,15 @@ namespace dorrador.BusinessTasks.Base.RestApi
 			else
 			{
 
-				if (oConnectionConfig.bProp("Active", false) == true)
+				if (oConnectionConfig.get_bProp("Active", false) == true)
 				{
 
 					// The division is checked through the owning address in tdAddresses. Contacts
 					// of addresses without a division, or with division 0, are always included.
-					if (oConnectionConfig.lProp("DivisionID", 0) > 0) sClause = DataTools.gsClauseAnd(sClause, "AddressID IN (SELECT AddressID FROM tdAddresses WHERE DivisionNr IS NULL OR DivisionNr=0 OR DivisionNr=" + oConnectionConfig.lProp("DivisionID").ToString() + ")");
+					if (oConnectionConfig.get_lProp("DivisionID", 0) > 0) sClause = DataTools.gsClauseAnd(sClause, "AddressID IN (SELECT AddressID FROM tdAddresses WHERE DivisionNr IS NULL OR DivisionNr=0 OR DivisionNr=" + oConnectionConfig.get_lProp("DivisionID").ToString() + ")");
 
 					//Einschränkungen auf bestimmte Datensätze
-					string sEntityPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Contacts", oConnectionConfig.sProp("Owner", ""));
+					string sEntityPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Contacts", oConnectionConfig.get_sProp("Owner", ""));
 
 					if (sEntityPermissionClause.bIsNotNullOrEmpty())
 					{

@@ -54,12 +54,12 @@ namespace dorrador.BusinessTasks.Base.RestApi
 				// both. Without a config it is -1, which also gives both. A value of 0 or any
 				// other value gives neither.
 				long lSetMode = -1;
-				if (oConnectionConfig != null) lSetMode = oConnectionConfig.lProp("Value1", 0);
+				if (oConnectionConfig != null) lSetMode = oConnectionConfig.get_lProp("Value1", 0);
 
 				bool bOutputLangSpec = false;
 				// Value2 switches on the language-specific texts. Without a config they are always
 				// output.
-				if (oConnectionConfig != null) bOutputLangSpec = oConnectionConfig.bProp("Value2", false);
+				if (oConnectionConfig != null) bOutputLangSpec = oConnectionConfig.get_bProp("Value2", false);
 				else bOutputLangSpec = true;
 
 				// The languages are read once and walked twice, first for the columns and then for
@@ -101,7 +101,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 				sSql += sAttributes;
 
 				int lDivisionNr = 0;
-				if (oConnectionConfig != null) lDivisionNr = oConnectionConfig.lProp("DivisionID", 0);
+				if (oConnectionConfig != null) lDivisionNr = oConnectionConfig.get_lProp("DivisionID", 0);
 
 				// For division-dependent products (DivisionDependency=-1), stock info comes from
 				// the configured division; all other products use division 0. Only the base
@@ -153,12 +153,12 @@ namespace dorrador.BusinessTasks.Base.RestApi
 
 				// Unlike the address feeds, an active connection without an owner still returns no
 				// rows.
-				if (oConnectionConfig.bProp("Active", false) == true && oConnectionConfig.sProp("Owner", "").Length > 0)
+				if (oConnectionConfig.get_bProp("Active", false) == true && oConnectionConfig.get_sProp("Owner", "").Length > 0)
 				{
-					if (oConnectionConfig.lProp("DivisionID", 0) > 0) sClause = DataTools.gsClauseAnd(sClause, "(p.Division IS NULL OR p.Division=0 OR p.Division=" + oConnectionConfig.lProp("DivisionID").ToString() + ")");
+					if (oConnectionConfig.get_lProp("DivisionID", 0) > 0) sClause = DataTools.gsClauseAnd(sClause, "(p.Division IS NULL OR p.Division=0 OR p.Division=" + oConnectionConfig.get_lProp("DivisionID").ToString() + ")");
 
 					//Einschränkungen auf bestimmte Datensätze
-					string sEntityPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Products", oConnectionConfig.sProp("Owner", ""));
+					string sEntityPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Products", oConnectionConfig.get_sProp("Owner", ""));
 
 					if (sEntityPermissionClause.bIsNotNullOrEmpty())
 					{

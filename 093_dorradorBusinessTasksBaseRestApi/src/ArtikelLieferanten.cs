@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 
 				// The feed needs an active connection and a non-empty owner; otherwise no rows are
 				// returned. Beyond that there is no division or permission filter.
-				if (oConnectionConfig.bProp("Active", false) == true && oConnectionConfig.sProp("Owner", "").Length > 0)
+				if (oConnectionConfig.get_bProp("Active", false) == true && oConnectionConfig.get_sProp("Owner", "").Length > 0)
 				{
 				}
 				else sClause = "1=2";

@@ -70,7 +70,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 
 				// An active connection applies no further filter, so every group is returned,
 				// including inactive ones.
-				if (oConnectionConfig.bProp("Active", false) == true)
+				if (oConnectionConfig.get_bProp("Active", false) == true)
 				{
 				}
 				else sClause = "1=2";

@@ -6,7 +6,6 @@ using dorrador.Sys.Tools;
 using System.Web.Http.OData;
 using System.Net.Http;
 using dorrador.Sys.Xml;
-using dorrador.Sys.Configuration;
 using System.Web.Http.Tracing;
 using System.Web.Http.Controllers;
 using System.Web.Http;
@@ -286,7 +285,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                     sCatAndType[1] = sType;
                 }
 
-                string sComponent= "wfBaseRestApi";
+                string sComponent= "dorrador.BusinessTasks.Base.RestApi";
                 string sClass=sCatAndType[0];
                 // A registered controller overrides the default component and class.
                 if( oAPIControllers.ContainsKey(sControlerName) )

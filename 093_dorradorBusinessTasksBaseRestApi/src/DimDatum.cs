@@ -1,13 +1,12 @@
 using System;
 using System.Net.Http;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.XML;
 using dorrador.Sys.Tools;
-using dorrador.Sys.XML;
 using dorrador.Sys.Main;
 
 namespace dorrador.BusinessTasks.Base.RestApi
 {
+    using PublicEnums = dorrador.Sys.Data.PublicEnums;
     /// <summary>
     /// Builds a day table in memory covering one year before the first period start up to the end
     /// of the month of the last period.

@@ -1,9 +1,7 @@
 using System;
 using System.Net.Http;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.XML;
 using dorrador.Sys.Tools;
-using dorrador.Sys.XML;
 using dorrador.Sys.Main;
 
 namespace dorrador.BusinessTasks.Base.RestApi

@@ -104,14 +104,14 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 sClause = "1=2";
             else
             {
-                if (oConnectionConfig.bProp("Active"))
+                if (oConnectionConfig.get_bProp("Active"))
                 {
-                    if (oConnectionConfig.lProp("DivisionID") > 0)
-                        sClause = gsClauseAnd(sClause, "pp.DivisionNr=" + oConnectionConfig.lProp("DivisionID"));
+                    if (oConnectionConfig.get_lProp("DivisionID") > 0)
+                        sClause = gsClauseAnd(sClause, "pp.DivisionNr=" + oConnectionConfig.get_lProp("DivisionID"));
 
-                    sClause = gsClauseAnd(sClause, sGetDateClause(oClientInfo,oConnectionConfig.sProp("Value1"), "pp.DeliveryDate"));
+                    sClause = gsClauseAnd(sClause, sGetDateClause(oClientInfo,oConnectionConfig.get_sProp("Value1"), "pp.DeliveryDate"));
 
-                    string sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Products", oConnectionConfig.sProp("Owner"));
+                    string sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Products", oConnectionConfig.get_sProp("Owner"));
                     if (sPermissionClause.bIsNotNullOrEmpty())
                         sClause = gsClauseAnd(sClause, sPermissionClause.Replace("tdProducts.", "p."));
                 }

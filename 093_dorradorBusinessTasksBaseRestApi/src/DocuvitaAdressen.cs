@@ -1,9 +1,7 @@
 using System;
 using System.Net.Http;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.XML;
 using dorrador.Sys.Tools;
-using dorrador.Sys.XML;
 using dorrador.Sys.Permissions;
 
 namespace dorrador.BusinessTasks.Base.RestApi
@@ -81,26 +79,26 @@ namespace dorrador.BusinessTasks.Base.RestApi
             string sClause = "";
             if (oConnectionConfig == null)
                 sClause = "1=2";
-            else if (oConnectionConfig.bProp("Active"))
+            else if (oConnectionConfig.get_bProp("Active"))
             {
                 // Addresses with no division (NULL or 0) stay visible alongside those of the
                 // configured division.
-                if (oConnectionConfig.lProp("DivisionID")>0)
-                    sClause=DataTools.gsClauseAnd(sClause,"(a.DivisionNr IS NULL OR a.DivisionNr=0 OR a.DivisionNr="+oConnectionConfig.lProp("DivisionID")+")");
+                if (oConnectionConfig.get_lProp("DivisionID")>0)
+                    sClause=DataTools.gsClauseAnd(sClause,"(a.DivisionNr IS NULL OR a.DivisionNr=0 OR a.DivisionNr="+oConnectionConfig.get_lProp("DivisionID")+")");
 
                 // The address permission clause is written for tdAddresses and is rewritten to the
                 // alias a.
-                string sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses", oConnectionConfig.sProp("Owner"));
+                string sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses", oConnectionConfig.get_sProp("Owner"));
                 if (sPermissionClause.bIsNotNullOrEmpty())
                     sClause = DataTools.gsClauseAnd(sClause, sPermissionClause.Replace("tdAddresses.","a."));
 
                 // The customer and supplier clauses keep their table names, which match the
                 // unaliased joins.
-                sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Customers", oConnectionConfig.sProp("Owner"));
+                sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Customers", oConnectionConfig.get_sProp("Owner"));
                 if (sPermissionClause.bIsNotNullOrEmpty())
                     sClause = DataTools.gsClauseAnd(sClause, sPermissionClause);
 
-                sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Suppliers", oConnectionConfig.sProp("Owner"));
+                sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Suppliers", oConnectionConfig.get_sProp("Owner"));
                 if (sPermissionClause.bIsNotNullOrEmpty())
                     sClause = DataTools.gsClauseAnd(sClause, sPermissionClause);
             }

@@ -1,10 +1,9 @@
 using System;
 
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.ExpressionParser;
 namespace dorrador.BusinessTasks.Base.RestApi
 {
     /// <summary>

@@ -1,9 +1,7 @@
 using System;
 using System.Net.Http;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.XML;
 using dorrador.Sys.Tools;
-using dorrador.Sys.XML;
 using dorrador.Sys.Permissions;
 
 namespace dorrador.BusinessTasks.Base.RestApi
@@ -79,10 +77,10 @@ namespace dorrador.BusinessTasks.Base.RestApi
             string sClause="";
             if (oConnectionConfig == null)
                 sClause = "1=2";
-            else if (oConnectionConfig.bProp("Active") && oConnectionConfig.sProp("Owner").Length > 0)
+            else if (oConnectionConfig.get_bProp("Active") && oConnectionConfig.get_sProp("Owner").Length > 0)
             {
 				// The device permission clause is rewritten from tdDevices to the alias d.
-				string sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Devices", oConnectionConfig.sProp("Owner"));
+				string sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Devices", oConnectionConfig.get_sProp("Owner"));
                 if (sPermissionClause.bIsNotNullOrEmpty())
                     sClause = DataTools.gsClauseAnd(sClause, sPermissionClause.Replace("tdDevices.","d."));
 			}

@@ -4,7 +4,6 @@ using System.Threading;
 using System.Web.Http;
 using System.Web.Http.Tracing;
 using System.Web.Http.Validation;
-using System.Web.Http.OData.Builder;
 using Microsoft.Data.Edm;
 using System.Web.Http.OData;
 using System.Web.Http.OData.Extensions;
@@ -18,11 +17,8 @@ using Microsoft.Data.Edm.Library;
 using System.Web;
 using System.Security.Principal;
 using System.Text.RegularExpressions;
-using Microsoft.Data.Edm.Vocabularies.V1;
 using System.Web.Http.ValueProviders;
 using System.Web.Http.ValueProviders.Providers;
-using System.Web.Http.OData.Properties;
-using System.Web.Http.OData.Routing.Conventions;
 using System.Web.Http.OData.Routing;
 using System.CodeDom;
 using dorrador.Sys.Tools;
@@ -31,6 +27,7 @@ using System.Diagnostics;
 
 namespace dorrador.BusinessTasks.Base.RestApi
 {
+    using PublicEnums = dorrador.Sys.Data.PublicEnums;
 	public abstract class IDataAccess
 	{
 
@@ -201,7 +198,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 									if (options.OrderBy != null) sOrderBy = options.OrderBy.RawValue;
 									if (options.Filter != null) sFilter = options.Filter.RawValue;
 
-									string sAddFields = GeneralProperties.gsGetGeneralProperty(oClient, GeneralProperties1.wfenumGeneralProperties.BaseRestApi_DataAccess_CreateEDM_ConnSettings_AddFields);
+									string sAddFields = GeneralProperties.gsGetGeneralProperty(oClient, "BaseRestApi_DataAccess_CreateEDM_ConnSettings_AddFields");
 
 									Sys.Tools.DynamicObject oConnectionConfig = new Sys.Tools.DynamicObject();
 									Recordset rsConn;
@@ -243,7 +240,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 												}
 												switch (fld.Type)
 												{
-													case DataTypeFunctions.wfEnumDataTypes.wfDouble:
+													case DataTypeFunctions.wfEnumDataTypes.wfTypeDouble:
 														oEdmEntityObject.TrySetPropertyValue(fld.Name, DataTypeFunctions.gdCDbl(fld.Value));
 														break;
 													case DataTypeFunctions.wfEnumDataTypes.wfInteger:

@@ -1,9 +1,7 @@
 using System;
 using System.Net.Http;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.XML;
 using dorrador.Sys.Tools;
-using dorrador.Sys.XML;
 using dorrador.Sys.Permissions;
 
 namespace dorrador.BusinessTasks.Base.RestApi
@@ -60,11 +58,11 @@ namespace dorrador.BusinessTasks.Base.RestApi
             string sClause="";
             if (oConnectionConfig == null)
                 sClause = "1=2";
-            else if (oConnectionConfig.bProp("Active"))
+            else if (oConnectionConfig.get_bProp("Active"))
             {
 				// The permission clause is written against tdSalesContacts; it is rewritten to the
 				// alias sc, because the table name is not valid once the alias is used.
-				string sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "SalesContacts", oConnectionConfig.sProp("Owner"));
+				string sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "SalesContacts", oConnectionConfig.get_sProp("Owner"));
                 if (sPermissionClause.bIsNotNullOrEmpty())
                     sClause = DataTools.gsClauseAnd(sClause, sPermissionClause.Replace("tdSalesContacts.", "sc."));
 			}

@@ -99,21 +99,21 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 sClause = "1=2";
             else
             {
-                if (oConnectionConfig.bProp("Active"))
+                if (oConnectionConfig.get_bProp("Active"))
                 {
-                    if (oConnectionConfig.lProp("DivisionID") > 0)
+                    if (oConnectionConfig.get_lProp("DivisionID") > 0)
                     {
                         // Records with no division (NULL or 0) stay visible under every division;
                         // both customer and address must pass the filter.
-                        sClause = gsClauseAnd(sClause, "(c.Division IS NULL OR c.Division=0 OR c.Division=" + oConnectionConfig.lProp("DivisionID") + ")");
-                        sClause = gsClauseAnd(sClause, "(a.DivisionNr IS NULL OR a.DivisionNr=0 OR a.DivisionNr=" + oConnectionConfig.lProp("DivisionID") + ")");
+                        sClause = gsClauseAnd(sClause, "(c.Division IS NULL OR c.Division=0 OR c.Division=" + oConnectionConfig.get_lProp("DivisionID") + ")");
+                        sClause = gsClauseAnd(sClause, "(a.DivisionNr IS NULL OR a.DivisionNr=0 OR a.DivisionNr=" + oConnectionConfig.get_lProp("DivisionID") + ")");
                     }
 
-                    string sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Customers", oConnectionConfig.sProp("Owner"));
+                    string sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Customers", oConnectionConfig.get_sProp("Owner"));
                     if (sPermissionClause.bIsNotNullOrEmpty())
                         sClause = gsClauseAnd(sClause, sPermissionClause.Replace("tdCustomers.", "c."));
 
-                    sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses", oConnectionConfig.sProp("Owner"));
+                    sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses", oConnectionConfig.get_sProp("Owner"));
                     if (sPermissionClause.bIsNotNullOrEmpty())
                         sClause = gsClauseAnd(sClause, sPermissionClause.Replace("tdAddresses.", "a."));
                 }

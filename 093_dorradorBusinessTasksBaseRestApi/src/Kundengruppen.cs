@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 sClause = "1=2";
             else
             {
-                if (oConnectionConfig.bProp("Active"))
+                if (oConnectionConfig.get_bProp("Active"))
                 {
 
                 }

@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // Value1 holds the look-ahead days; with no connection it stays 0, meaning
                 // planning up to now.
                 if (oConnectionConfig!=null)
-                    lOffsetDays = oConnectionConfig.lProp("Value1");
+                    lOffsetDays = oConnectionConfig.get_lProp("Value1");
 
 
                 // DispoMenge sums the planning across all warehouses for the product and variant,
@@ -89,16 +89,16 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 sClause = "1=2";
             else
             {
-                if (oConnectionConfig.bProp("Active"))
+                if (oConnectionConfig.get_bProp("Active"))
                 {
-                    if (oConnectionConfig.lProp("DivisionID") > 0)
+                    if (oConnectionConfig.get_lProp("DivisionID") > 0)
                         sClause = sClause = gsClauseAnd(sClause, "EXISTS(SELECT WarehouseID " +
                                                                  " FROM tdWarehouseDivisions wd " +
-                                                                 " WHERE wd.WarehouseID=ISNULL(w.MainParentID,w.WarehouseID) AND wd.DivisionID=" + oConnectionConfig.lProp("DivisionID") + ") ");
+                                                                 " WHERE wd.WarehouseID=ISNULL(w.MainParentID,w.WarehouseID) AND wd.DivisionID=" + oConnectionConfig.get_lProp("DivisionID") + ") ");
 
                     // An empty Value2 means no warehouse group filter; a non-empty value is passed
                     // through gs2Sql before it is added to the clause.
-                    string sWarehouseGroup = oConnectionConfig.sProp("Value2");
+                    string sWarehouseGroup = oConnectionConfig.get_sProp("Value2");
                     if (sWarehouseGroup.Length > 0)
                         sClause = sClause = gsClauseAnd(sClause, "w.WarehouseGroup=" + sWarehouseGroup.gs2Sql());
 

@@ -1,7 +1,6 @@
 using System;
 using dorrador.Sys;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.Querying;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 

@@ -1,8 +1,7 @@
 using System;
 using dorrador.Sys.Permissions;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Data.ExpressionParser;
 using dorrador.Sys.Data;
 namespace dorrador.BusinessTasks.Base.RestApi
 {

@@ -68,21 +68,21 @@ namespace dorrador.BusinessTasks.Base.RestApi
 			else
 			{
 
-				if (oConnectionConfig.bProp("Active", false) == true)
+				if (oConnectionConfig.get_bProp("Active", false) == true)
 				{
 
 					// Only AccountType=0 rows are returned while the connection is active,
 					// whatever the other settings are.
 					sClause = DataTools.gsClauseAnd(sClause, "AccountType=0");
 
-					if (oConnectionConfig.lProp("DivisionID", 0) > 0) sClause = DataTools.gsClauseAnd(sClause, "(DivisionNr=" + oConnectionConfig.lProp("DivisionID").ToString() + ")");
+					if (oConnectionConfig.get_lProp("DivisionID", 0) > 0) sClause = DataTools.gsClauseAnd(sClause, "(DivisionNr=" + oConnectionConfig.get_lProp("DivisionID").ToString() + ")");
 
 					// Value1 holds the period setting, which is turned into a condition on
 					// BookingPeriod.
-					sClause = DataTools.gsClauseAnd(sClause, DataAccessMethods.sGetPeriodClause(oClientInfo, oConnectionConfig.sProp("Value1", ""), "BookingPeriod"));
+					sClause = DataTools.gsClauseAnd(sClause, DataAccessMethods.sGetPeriodClause(oClientInfo, oConnectionConfig.get_sProp("Value1", ""), "BookingPeriod"));
 
 					// Value2 selects the budget. If it is missing, this becomes BudgetID=0.
-					sClause = DataTools.gsClauseAnd(sClause, "BudgetID=" + oConnectionConfig.lProp("Value2", 0).ToString());
+					sClause = DataTools.gsClauseAnd(sClause, "BudgetID=" + oConnectionConfig.get_lProp("Value2", 0).ToString());
 
 				}
 				else sClause = "1=2";

@@ -87,7 +87,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 									else sValue = DataTools.gsDate2Sql(DateTime.Now);
 									break;
 								default:
-									sValue = item.Wert.gs2Sql();
+									sValue = sValue.gs2Sql();
 									break;
 							}
 

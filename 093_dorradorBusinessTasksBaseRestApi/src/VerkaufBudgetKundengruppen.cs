@@ -1,9 +1,7 @@
 using System;
 using System.Net.Http;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.XML;
 using dorrador.Sys.Tools;
-using dorrador.Sys.XML;
 
 namespace dorrador.BusinessTasks.Base.RestApi
 {
@@ -64,16 +62,16 @@ namespace dorrador.BusinessTasks.Base.RestApi
             // everything.
             if (oConnectionConfig == null)
                 sClause = "1=2";
-            else if (oConnectionConfig.bProp("Active"))
+            else if (oConnectionConfig.get_bProp("Active"))
             {
                 // A DivisionID of zero or less means no division filter; all divisions are
                 // returned.
-                if (oConnectionConfig.lProp("DivisionID") > 0)
-                    sClause = DataTools.gsClauseAnd(sClause, "(DivisionNr=" + oConnectionConfig.lProp("DivisionID") + ")");
+                if (oConnectionConfig.get_lProp("DivisionID") > 0)
+                    sClause = DataTools.gsClauseAnd(sClause, "(DivisionNr=" + oConnectionConfig.get_lProp("DivisionID") + ")");
 
                 // Value1 of the connection holds the period setting, which is turned into a clause
                 // on SalesPeriod.
-                sClause = DataTools.gsClauseAnd(sClause, DataAccessMethods.sGetPeriodClause(oClientInfo, oConnectionConfig.sProp("Value1"), "SalesPeriod", 0));
+                sClause = DataTools.gsClauseAnd(sClause, DataAccessMethods.sGetPeriodClause(oClientInfo, oConnectionConfig.get_sProp("Value1"), "SalesPeriod", 0));
             }
 			else
 				sClause = "1=2";

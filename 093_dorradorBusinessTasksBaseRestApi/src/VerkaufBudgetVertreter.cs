@@ -1,9 +1,7 @@
 using System;
 using System.Net.Http;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.XML;
 using dorrador.Sys.Tools;
-using dorrador.Sys.XML;
 using dorrador.Sys.Permissions;
 
 namespace dorrador.BusinessTasks.Base.RestApi
@@ -64,21 +62,21 @@ namespace dorrador.BusinessTasks.Base.RestApi
             string sClause="";
             if (oConnectionConfig == null)
                 sClause = "1=2";
-            else if (oConnectionConfig.bProp("Active"))
+            else if (oConnectionConfig.get_bProp("Active"))
             {
                 // Only a positive DivisionID narrows the result to one division.
-                if (oConnectionConfig.lProp("DivisionID") > 0)
-                    sClause = DataTools.gsClauseAnd(sClause, "(tdBudgetSalesRepresentatives.DivisionNr=" + oConnectionConfig.lProp("DivisionID") + ")");
+                if (oConnectionConfig.get_lProp("DivisionID") > 0)
+                    sClause = DataTools.gsClauseAnd(sClause, "(tdBudgetSalesRepresentatives.DivisionNr=" + oConnectionConfig.get_lProp("DivisionID") + ")");
 
-                sClause = DataTools.gsClauseAnd(sClause, DataAccessMethods.sGetPeriodClause(oClientInfo, oConnectionConfig.sProp("Value1"), "tdBudgetSalesRepresentatives.SalesPeriod", 0));
+                sClause = DataTools.gsClauseAnd(sClause, DataAccessMethods.sGetPeriodClause(oClientInfo, oConnectionConfig.get_sProp("Value1"), "tdBudgetSalesRepresentatives.SalesPeriod", 0));
 
                 // Variables in the clause built so far are replaced before the permission clause
                 // is added, so the permission clause is not run through this replacement.
-                sClause = PublicDataMethods.gsReplaceVariables(oClientInfo, sClause);
+                sClause = DataTools.gsReplaceClientInfos(oClientInfo, sClause);
 
                 // The permission clause depends on the connection Owner; an empty result adds no
                 // restriction.
-                string sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Representatives", oConnectionConfig.sProp("Owner"));
+                string sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Representatives", oConnectionConfig.get_sProp("Owner"));
                 if (sPermissionClause.bIsNotNullOrEmpty())
                     sClause = DataTools.gsClauseAnd(sClause, sPermissionClause);
             }

@@ -1,9 +1,7 @@
 using System;
 using System.Net.Http;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.XML;
 using dorrador.Sys.Tools;
-using dorrador.Sys.XML;
 
 namespace dorrador.BusinessTasks.Base.RestApi
 {
@@ -58,14 +56,14 @@ namespace dorrador.BusinessTasks.Base.RestApi
             // A null or inactive connection yields "1=2" and so an empty result.
             if (oConnectionConfig == null)
                 sClause = "1=2";
-            else if (oConnectionConfig.bProp("Active"))
+            else if (oConnectionConfig.get_bProp("Active"))
             {
                 // A DivisionID of zero or less leaves every division in the result.
-                if (oConnectionConfig.lProp("DivisionID") > 0)
-                    sClause = DataTools.gsClauseAnd(sClause, "(DivisionNr=" + oConnectionConfig.lProp("DivisionID") + ")");
+                if (oConnectionConfig.get_lProp("DivisionID") > 0)
+                    sClause = DataTools.gsClauseAnd(sClause, "(DivisionNr=" + oConnectionConfig.get_lProp("DivisionID") + ")");
 
                 // The period filter comes from the connection setting Value1.
-                sClause = DataTools.gsClauseAnd(sClause, DataAccessMethods.sGetPeriodClause(oClientInfo, oConnectionConfig.sProp("Value1"), "SalesPeriod", 0));
+                sClause = DataTools.gsClauseAnd(sClause, DataAccessMethods.sGetPeriodClause(oClientInfo, oConnectionConfig.get_sProp("Value1"), "SalesPeriod", 0));
             }
 			else
 				sClause = "1=2";

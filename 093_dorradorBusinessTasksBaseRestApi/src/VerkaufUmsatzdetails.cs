@@ -1,7 +1,6 @@
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Permissions;
-using dorrador.Sys.Web.Http.OData;
 using System;
 using System.Net.Http;
 using System.Web;
@@ -49,7 +48,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
         string sSqlO;
         // This checks whether any sales detail has variants. That decides both the source subquery
         // and the variant column, so the select, from and order parts must follow the same flag.
-        bool bPosVarianteExists = DataMethods.gbDBExists(oClientInfo, "ssd.OrderPosid", "tdStatSalesDetail ssd INNER JOIN tdSalesOrderPosVariants sopv ON ssd.OrderPosID=sopv.OrderPosID", "", Source: PublicEnums.wfEnumDataSources.wfDataSourceData);
+        bool bPosVarianteExists = DataMethods.gbDBExists(oClientInfo, "ssd.OrderPosid", "tdStatSalesDetail ssd INNER JOIN tdSalesOrderPosVariants sopv ON ssd.OrderPosID=sopv.OrderPosID", "", nDataSource: PublicEnums.wfEnumDataSources.wfDataSourceData);
         // FK_VarianteID is always present in the output; it is 0 when no variant rows exist, so
         // the schema does not change between databases.
         sSqlL = "SalesDate AS BelegDatum,ssd.SalesPeriod AS Periode,  " + StringFunctions.vbCrLf() +

@@ -2,7 +2,6 @@ using System;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
 using dorrador.Sys.Permissions;
-using dorrador.BusinessTasks.Base.RestApi.Methods;
 
 namespace dorrador.BusinessTasks.Base.RestApi
 {
@@ -56,20 +55,20 @@ namespace dorrador.BusinessTasks.Base.RestApi
             {
                 // Without an active connection and an owner the clause becomes "1=2", so nothing
                 // is returned.
-                if (oConnectionConfig.bProp("Active", false) && oConnectionConfig.sProp("Owner").Length > 0)
+                if (oConnectionConfig.get_bProp("Active", false) && oConnectionConfig.get_sProp("Owner").Length > 0)
                 {
                     sClause = DataTools.gsClauseAnd(sClause, "pl.inActive=0");
-                    string sPLClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Pricelists", oConnectionConfig.sProp("Owner"));
+                    string sPLClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Pricelists", oConnectionConfig.get_sProp("Owner"));
                     // The permission clause names the full table, but the query uses alias pl, so
                     // the prefix is rewritten.
                     if (sPLClause.bIsNotNullOrEmpty()) sClause = DataTools.gsClauseAnd(sClause, sPLClause.Replace("tdPriceLists.", "pl."));
                     // A zero or negative Value1 means all permitted price lists; a positive one
                     // restricts to that list.
-                    if (oConnectionConfig.lProp("Value1") > 0) sClause = DataTools.gsClauseAnd(sClause, "pl.PriceListID=" + oConnectionConfig.lProp("Value1"));
+                    if (oConnectionConfig.get_lProp("Value1") > 0) sClause = DataTools.gsClauseAnd(sClause, "pl.PriceListID=" + oConnectionConfig.get_lProp("Value1"));
                     // Value2 filters on quantity only when it is numeric, so text in the setting
                     // is ignored rather than causing a SQL error.
-                    if (oConnectionConfig.sProp("Value2").Length > 0 && DataTypeFunctions.IsNumeric(oConnectionConfig.sProp("Value2")))
-                        sClause = DataTools.gsClauseAnd(sClause, "plp.Quantity=" + oConnectionConfig.lProp("Value2"));
+                    if (oConnectionConfig.get_sProp("Value2").Length > 0 && DataTypeFunctions.IsNumeric(oConnectionConfig.get_sProp("Value2")))
+                        sClause = DataTools.gsClauseAnd(sClause, "plp.Quantity=" + oConnectionConfig.get_lProp("Value2"));
                 } 
                 else sClause = "1=2";
 

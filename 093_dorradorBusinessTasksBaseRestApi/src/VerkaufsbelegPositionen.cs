@@ -1,7 +1,6 @@
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Permissions;
-using dorrador.Sys.Web.Http.OData;
 using System;
 using System.Net.Http;
 using System.Web;

@@ -2,7 +2,6 @@ using System;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
 using dorrador.Sys.Permissions;
-using dorrador.BusinessTasks.Base.RestApi.Methods;
 
 namespace dorrador.BusinessTasks.Base.RestApi
 {
@@ -67,23 +66,23 @@ namespace dorrador.BusinessTasks.Base.RestApi
             {
                 // An inactive connection gets "1=2" and returns no rows; a missing owner is still
                 // passed on to the permission lookup.
-                if (oConnectionConfig.bProp("Active", false))
+                if (oConnectionConfig.get_bProp("Active", false))
                 {
-                    if (oConnectionConfig.lProp("DivisionID") > 0)
+                    if (oConnectionConfig.get_lProp("DivisionID") > 0)
                     {
                         // Records with no division or division 0 count as shared and stay visible
                         // for every division; for example, DivisionID 3 allows null, 0 or 3.
-                        sClause = DataTools.gsClauseAnd(sClause, "(r.Division IS NULL OR r.Division=0 OR r.Division=" + oConnectionConfig.lProp("DivisionID") + ")");
-                        sClause = DataTools.gsClauseAnd(sClause, "(a.DivisionNr IS NULL OR a.DivisionNr=0 OR a.DivisionNr=" + oConnectionConfig.lProp("DivisionID") + ")");
+                        sClause = DataTools.gsClauseAnd(sClause, "(r.Division IS NULL OR r.Division=0 OR r.Division=" + oConnectionConfig.get_lProp("DivisionID") + ")");
+                        sClause = DataTools.gsClauseAnd(sClause, "(a.DivisionNr IS NULL OR a.DivisionNr=0 OR a.DivisionNr=" + oConnectionConfig.get_lProp("DivisionID") + ")");
 
 
                     }
 
-                    string sEntClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Representatives", oConnectionConfig.sProp("Owner"));
+                    string sEntClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Representatives", oConnectionConfig.get_sProp("Owner"));
                     // Representative permissions are rewritten from the table name to alias r.
                     if (sEntClause.bIsNotNullOrEmpty()) sClause = DataTools.gsClauseAnd(sClause, sEntClause.Replace("tdRepresentatives.", "r."));
                     //eng abhängige Adressfilter
-                    sEntClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses", oConnectionConfig.sProp("Owner"));
+                    sEntClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses", oConnectionConfig.get_sProp("Owner"));
                     // Address permissions also apply, so a representative whose address the owner
                     // may not see is dropped.
                     if (sEntClause.bIsNotNullOrEmpty()) sClause = DataTools.gsClauseAnd(sClause, sEntClause.Replace("tdAddresses.", "a."));

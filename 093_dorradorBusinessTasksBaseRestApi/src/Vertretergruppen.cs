@@ -2,7 +2,6 @@ using System;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
 using dorrador.Sys.Permissions;
-using dorrador.BusinessTasks.Base.RestApi.Methods;
 
 namespace dorrador.BusinessTasks.Base.RestApi
 {
@@ -58,7 +57,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
             else
             {
                 // Only the active flag is checked here; no record permissions apply to groups.
-                if (oConnectionConfig.bProp("Active", false))
+                if (oConnectionConfig.get_bProp("Active", false))
                 {
                 }
                 else

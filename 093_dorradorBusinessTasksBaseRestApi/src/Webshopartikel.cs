@@ -2,7 +2,6 @@ using System;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
 using dorrador.Sys.Permissions;
-using dorrador.BusinessTasks.Base.RestApi.Methods;
 
 namespace dorrador.BusinessTasks.Base.RestApi
 {
@@ -49,7 +48,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
             {
                 // An active connection and a non-empty owner are required; beyond that no filter
                 // applies.
-                if (oConnectionConfig.bProp("Active", false) && oConnectionConfig.sProp("Owner").Length>0)
+                if (oConnectionConfig.get_bProp("Active", false) && oConnectionConfig.get_sProp("Owner").Length>0)
                 {
                     
                 }

@@ -2,7 +2,6 @@ using System;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
 using dorrador.Sys.Permissions;
-using dorrador.BusinessTasks.Base.RestApi.Methods;
 
 namespace dorrador.BusinessTasks.Base.RestApi
 {
@@ -77,13 +76,13 @@ namespace dorrador.BusinessTasks.Base.RestApi
             else
             {
                 // An inactive connection gets "1=2" and returns no rows.
-                if (oConnectionConfig.bProp("Active", false))
+                if (oConnectionConfig.get_bProp("Active", false))
                 {
-                    if(!Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "TimeInputAllRessources",oConnectionConfig.sProp("Owner"),"Zeitverfolgung (Alle Ressourcen sichtbar)"))
+                    if(!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "TimeInputAllRessources",oConnectionConfig.get_sProp("Owner"),"Zeitverfolgung (Alle Ressourcen sichtbar)"))
                     {
                         // With no resource for the owner's initials the default -1 is used, which
                         // matches no entry, so the result is empty rather than unfiltered.
-                        int iResID=DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "UserInitials=" + DataTools.gsStr2Sql(oConnectionConfig.sProp("Owner")),-1, PublicEnums.wfEnumDataSources.wfDataSourceData );
+                        int iResID=DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "UserInitials=" + DataTools.gsStr2Sql(oConnectionConfig.get_sProp("Owner")),-1, PublicEnums.wfEnumDataSources.wfDataSourceData );
                         sClause = DataTools.gsClauseAnd(sClause, "ht.ResourceID=" + iResID);
                     }
 

@@ -2,7 +2,6 @@ using System;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
 using dorrador.Sys.Permissions;
-using dorrador.BusinessTasks.Base.RestApi.Methods;
 
 namespace dorrador.BusinessTasks.Base.RestApi
 {
@@ -54,14 +53,14 @@ namespace dorrador.BusinessTasks.Base.RestApi
             if (oConnectionConfig == null) sClause = "1=2";
             else
             {
-                if (oConnectionConfig.bProp("Active", false))
+                if (oConnectionConfig.get_bProp("Active", false))
                 {
-                    if (!Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "TimeInputAllRessources", oConnectionConfig.sProp("Owner"), "Zeitverfolgung (Alle Ressourcen sichtbar)"))
+                    if (!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "TimeInputAllRessources", oConnectionConfig.get_sProp("Owner"), "Zeitverfolgung (Alle Ressourcen sichtbar)"))
                     {
                         // The owner rule matches the time-entry endpoint: without the permission,
                         // only add-ons on the owner's resource's entries are returned, and a
                         // missing resource (-1) yields none.
-                        int iResID = DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "UserInitials=" + DataTools.gsStr2Sql(oConnectionConfig.sProp("Owner")), -1, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        int iResID = DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "UserInitials=" + DataTools.gsStr2Sql(oConnectionConfig.get_sProp("Owner")), -1, PublicEnums.wfEnumDataSources.wfDataSourceData);
                         sClause = DataTools.gsClauseAnd(sClause, "HiringTimeEntryID IN (SELECT EntryID FROM tdHiringTimes WITH (NOLOCK)  WHERE ResourceID= " + iResID+")");
                     }
 

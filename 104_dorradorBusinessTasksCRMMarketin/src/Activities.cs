@@ -623,7 +623,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
 				for (x = 0; x <= col.Count() - 1; x++)
 				{
-					sTableStruct = sTableStruct + Convert.ToString(col.get_Item(x)) + " ";
+					sTableStruct = sTableStruct + Convert.ToString(col[x]) + " ";
 					if (x < col.Count())
 						sTableStruct = sTableStruct + ") ";
 				}

@@ -1,5 +1,6 @@
 using dorrador.Sys.Xml;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;

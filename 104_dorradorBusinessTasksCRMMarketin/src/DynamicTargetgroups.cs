@@ -6,8 +6,6 @@ namespace dorrador.BusinessTasks.CRM.Marketing
     using dorrador.Sys.Data;
     using dorrador.Sys.Tools;
     using dorrador.Sys.Xml;
-    using dorrador.BusinessTasks.Backoffice.CategoriesManagement;
-    using dorrador.IBase.General;
 
     using dorrador.BusinessTasks.CRM.Sales;
 

@@ -2,6 +2,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 {
     using dorrador.BusinessTasks.Base.General;
     using dorrador.Sys.Data;
+    using PublicEnums = dorrador.Sys.Data.PublicEnums;
     using dorrador.Sys.Main;
     using dorrador.Sys.Tools;
     using System;

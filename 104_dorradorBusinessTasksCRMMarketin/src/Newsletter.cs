@@ -2,6 +2,7 @@ using System;
 using dorrador;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
 using dorrador.BusinessTasks.CRM.Sales;

@@ -1,6 +1,6 @@
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Main;
 using dorrador.Sys.Email;

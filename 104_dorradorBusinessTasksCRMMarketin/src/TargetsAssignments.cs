@@ -1,6 +1,6 @@
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Filter;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Main;
 using System;

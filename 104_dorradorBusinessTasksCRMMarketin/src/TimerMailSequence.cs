@@ -4,6 +4,7 @@ using System.Data.SqlTypes;
 using dorrador.Sys;
 using dorrador.Sys.Main;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using dorrador.BusinessTasks;

@@ -1,6 +1,5 @@
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
-using dorrador.Sys.OpenXML;
 using dorrador.Sys.Tools;
 
 namespace dorrador.BusinessTasks.CRM.Sales

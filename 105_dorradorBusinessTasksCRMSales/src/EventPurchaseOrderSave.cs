@@ -1,4 +1,3 @@
-using dorrador.BusinessTasks.Purchase.Orders;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;

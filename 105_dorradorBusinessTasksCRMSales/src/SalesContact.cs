@@ -1,4 +1,5 @@
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Main;
@@ -6,7 +7,6 @@ using dorrador.Sys.Permissions;
 using System;
 using System.Collections.Generic;
 using dorrador.BusinessTasks.Base.General;
-using dorrador.BusinessTasks.Tools;
 using dorrador.BusinessTasks.CRM.Marketing;
 
 namespace dorrador.BusinessTasks.CRM.Sales

@@ -144,7 +144,7 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 		/// <param name="sCol">Name of the column</param>
 		/// <param name="bOptionalCol">Is a optional field in the report?</param>
 		/// <returns>True if the col should be shown</returns>
-		public static bool gbSettingShowCol(ClientInfo oClientInfo, string sReportName, string sCol, bool bOptionalCol)
+		public static bool gbSettingShowCol(ClientInfo oClientInfo, string sReportName, string sCol, bool bOptionalCol = false)
 		{
 			int lSettingID;
 			

@@ -20,6 +20,12 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 		/// Should the header fields be replaced by the field IDs (and tsClientFields)?
 		/// </summary>
 		public bool bUseFieldIDs;
+
+		/// <summary>
+		/// The column size (such as "*") whose columns share the width that is left
+		/// </summary>
+		public string sDynSize = "";
+		public bool gbSetDynSizable(string sSize) { sDynSize = sSize; return true; }
 		
 		/// <summary>
 		/// Adds a graphical and very fast dorraDor report engine header item to the collection

@@ -1,6 +1,5 @@
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
-using dorrador.BusinessTasks.Base.Mail;
+using static dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.MailProvider.Imap
 {

@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                     sSql = "BookingID=" + oOpenItem.lBookingID.ToString() + " AND OpenItemNr=" + DataTools.gsStr2Sql(oOpenItem.sOpenItemNr) + " AND BookingSource=" + oOpenItem.lBookingSource.ToString();
                 else
                     sSql = "BookingID=" + lRefBookingID.ToString() + " AND OpenItemNr=" + DataTools.gsStr2Sql(oOpenItem.sOpenItemNr) + " AND BookingSource=" + oOpenItem.lBookingSource.ToString();
-                Recordset rsOpenItem = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID, CurrUnit, BookingID", "tdOpenItemsImpAcMain", sSql, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                Recordset rsOpenItem = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID, CurrUnit, BookingID", "tdOpenItemsImpAcMain", sSql, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // For BookingSource 0, when nothing matched, the search falls back to an item that
                 // is not yet bound to a booking (BookingID=0) on the same account.
@@ -111,7 +111,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                 {
                     //Eingeschränkte Suche bei Belegbuchungen
                     sSql = "BookingID=0 AND OpenItemNr=" + DataTools.gsStr2Sql(oOpenItem.sOpenItemNr) + " AND BookingSource=0 AND AccountID=" + oOpenItem.lAccountID.ToString();
-                    rsOpenItem = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID, CurrUnit, BookingID", "tdOpenItemsImpAcMain", sSql, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    rsOpenItem = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID, CurrUnit, BookingID", "tdOpenItemsImpAcMain", sSql, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
 
                 // Only the first matching record is used when the filter matches several.
@@ -321,8 +321,8 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
         /// </summary>
         public static bool gbCombineOpenItems(ClientInfo oClientInfo, int lTargetID, int lSourceID)
         {
-            Recordset rs1 = DataMethods.grsGetDBRecordset(oClientInfo, "AccountID,CurrUnit,OpenItemNr", "tdOpenItemsImpAcMain", "OpenItemID=" + lTargetID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-            Recordset rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "AccountID,CurrUnit,OpenItemNr, SumDebt,SumCred,SumDebtInternal,SumCredInternal,Completed", "tdOpenItemsImpAcMain", "OpenItemID=" + lSourceID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset rs1 = DataMethods.grsGetDBRecordset(oClientInfo, "AccountID,CurrUnit,OpenItemNr", "tdOpenItemsImpAcMain", "OpenItemID=" + lTargetID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "AccountID,CurrUnit,OpenItemNr, SumDebt,SumCred,SumDebtInternal,SumCredInternal,Completed", "tdOpenItemsImpAcMain", "OpenItemID=" + lSourceID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (rs2.EOF || rs1.EOF)
             {
@@ -470,7 +470,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             }
             else
             {
-                Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID,BookingID,BookingSource,BookingDate,CredExternal,DebtExternal", "tdOpenItemsImpAcSub", "OpenItemSubID=" + lOpenItemSubID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID,BookingID,BookingSource,BookingDate,CredExternal,DebtExternal", "tdOpenItemsImpAcSub", "OpenItemSubID=" + lOpenItemSubID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (rs.EOF)
                 {
                     oClientInfo.oErrors.bAdd(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Lesen der zu löschenden Buchung."));
@@ -493,7 +493,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                         // debit is its credit. If several match, the value returned here decides
                         // which one is used.
                         int lOpenItemSubIDSec = DataMethods.glGetDBValue(oClientInfo, "OpenItemSubID", "tdOpenItemsImpAcSub",   "OpenItemID=" + lBookingID.ToString() + " AND BookingSource=3 AND BookingID=" + lOpenItemID.ToString() + " AND BookingDate=" + rs.get_Item("BookingDate").dtValue.gs2Sql() +
-                        " AND CredExternal=" + rs.get_Item("DebtExternal").cValue.gs2Sql() + " AND DebtExternal=" + rs.get_Item("CredExternal").cValue.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        " AND CredExternal=" + rs.get_Item("DebtExternal").cValue.gs2Sql() + " AND DebtExternal=" + rs.get_Item("CredExternal").cValue.gs2Sql(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
                         if (lOpenItemSubIDSec == 0)

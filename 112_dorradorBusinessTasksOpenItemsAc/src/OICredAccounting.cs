@@ -9,6 +9,7 @@ using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.OpenItems.TransferAccounting;
 using dorrador.BusinessTasks.OpenItems.TransferAccounting.FMS;
 using dorrador.Sys.Xml;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Permissions;
 

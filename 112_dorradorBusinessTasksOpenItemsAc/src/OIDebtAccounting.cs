@@ -6,6 +6,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Workflow;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
+using static dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.OpenItems.Accounting
 {
@@ -82,7 +83,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 
 				oClientInfo.oDataConn.gbBeginTrans(oClientInfo);
 				bOrderOpen = true;
-				DataMethods.glDBExecute(oClientInfo, sSql);
+				DataMethods2.glDBExecute(oClientInfo, sSql);
 				// No sub row is written for a zero amount, so a null open item has a header with
 				// no sub rows.
 				if (oOpenItem.cInvoice != 0)
@@ -104,7 +105,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 						"," + DataTypeFunctions.Str(oOpenItem.cSumInvoicedCashDiscountable) +
 						")";
 
-					DataMethods.glDBExecute(oClientInfo, sSql);
+					DataMethods2.glDBExecute(oClientInfo, sSql);
 				}
 
 				// The item's ID is stored and the event raised only after a successful commit.
@@ -237,10 +238,10 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 					// if the currency is the same as the OP-value then do not convert
 					if (sCurrUnit == oOpenItem.sCurrUnit)
 						cInternal = oOpenItem.cInvoice;
-					else if (sCurrUnit == oClientInfo.gsCurrUnitInternal(oOpenItem.lPeriod))
+					else if (sCurrUnit == Currencies.gsCurrUnitInternal(oClientInfo, oOpenItem.lPeriod))
 						cInternal = oOpenItem.cInvoiceInternal;
 					else
-						cInternal = oClientInfo.gcCurrConvert(oOpenItem.cInvoice, oOpenItem.dtBookingDate, oOpenItem.sCurrUnit
+						cInternal = Currencies.gcCurrConvert(oClientInfo, oOpenItem.cInvoice, oOpenItem.dtBookingDate, oOpenItem.sCurrUnit
 							, oOpenItem.dCurrRate, sCurrUnit, dCurrRate, true);
 
 
@@ -271,20 +272,20 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 						oClientInfo.oDataConn.gbBeginTrans(oClientInfo);
 						bOrderOpen = true;
 
-						DataMethods.glDBExecute(oClientInfo, sSql);
+						DataMethods2.glDBExecute(oClientInfo, sSql);
 
 						// if cInternal < 0 we create a sub entry and a cancel entry 
 						// to solve a currency rate problem
 						if (cInternal < 0)
 						{
-							string sHomeCurrUnit = oClientInfo.gsCurrUnitInternal(oOpenItem.lPeriod);
+							string sHomeCurrUnit = Currencies.gsCurrUnitInternal(oClientInfo, oOpenItem.lPeriod);
 							if (oOpenItem.sCurrUnit != sHomeCurrUnit && sCurrUnit == oOpenItem.sCurrUnit)
 							{
 								string sDocumentNrIntern;
 								decimal cInvoicedInternalOfOrder;
 								double dCurrRateOfOpenItem;
 								int lOpenItemSubIDCancel;
-								sDocumentNrIntern = oOpenItem.sDocumentNr + " (" + oClientInfo.gsTranslate("W-Korr.") + ")";
+								sDocumentNrIntern = oOpenItem.sDocumentNr + " (" + Dictionary.gsTranslate(oClientInfo, "W-Korr.") + ")";
 								sDocumentNrIntern = StringFunctions.Left(sDocumentNrIntern, 50);
 								rs = DataMethods.grsGetDBRecordset(oClientInfo
 									, "InitialDate,SumInvoiced,SumInvoicedInternal"
@@ -295,9 +296,9 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 									cInvoicedInternalOfOrder = 0;
 									if (rs.get_Item("SumInvoiced").cValue != 0)
 									{
-										dCurrRateOfOpenItem = oClientInfo.gdCalcCurrRate(oOpenItem.dtDocumentDate, sCurrUnit
+										dCurrRateOfOpenItem = Currencies.gdCalcCurrRate(oClientInfo, oOpenItem.dtDocumentDate, sCurrUnit
 											, rs.get_Item("SumInvoiced").cValue, rs.get_Item("SumInvoicedInternal").cValue);
-										cInvoicedInternalOfOrder = oClientInfo.gcCurrConvert(oOpenItem.cInvoice
+										cInvoicedInternalOfOrder = Currencies.gcCurrConvert(oClientInfo, oOpenItem.cInvoice
 											, oOpenItem.dtBookingDate, oOpenItem.sCurrUnit
 											, dCurrRateOfOpenItem, "", 0, true);
 										// Correction = the amount valued at the item's rate minus
@@ -323,7 +324,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 											+ "," + 0.ToString()
 											+ "," + DataTools.gsStr2Sql(sDocumentNrIntern)
 											+ ")";
-										DataMethods.glDBExecute(oClientInfo, sSql);
+										DataMethods2.glDBExecute(oClientInfo, sSql);
 
 									}
 								}
@@ -373,7 +374,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 						sSql = sSql + ", BookingSource=" + oOpenItem.lBookingSource.ToString()
 							+ ", BookingID=" + oOpenItem.lBookingID.ToString();
 					sSql = sSql + " WHERE OpenItemID=" + lOpenItemID.ToString();
-					DataMethods.glDBExecute(oClientInfo, sSql);
+					DataMethods2.glDBExecute(oClientInfo, sSql);
 
 					//***** Update Duedates for OP *****
 					if (oOpenItem.cInvoice > 0)
@@ -397,7 +398,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 							+ ",HasSumCashDiscountable=" + lHasSumCashDiscountable
 							+ ",SumInvoicedCashDiscountable=" + DataTypeFunctions.Str(cSumInvoicedCashDiscountable);
 						sSql = sSql + " WHERE OpenItemID=" + lOpenItemID.ToString();
-						DataMethods.glDBExecute(oClientInfo, sSql);
+						DataMethods2.glDBExecute(oClientInfo, sSql);
 					}
 
 					// Both batch tables are flagged so prepared debit advice and payment batches
@@ -498,7 +499,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 					// The sub rows are deleted before the loop, so the totals read inside it
 					// already exclude them. The frs rows read before the delete still list the
 					// affected items.
-					DataMethods.glDBDelete(oClientInfo, "tdOpenItemsDebtSub"
+					DataMethods2.glDBDelete(oClientInfo, "tdOpenItemsDebtSub"
 						, "BookingID=" + lBookingID.ToString()
 						+ " AND BookingSource=" + lBookingSource.ToString());
 					//now modify the mains:
@@ -529,7 +530,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 								+ ", HasSumCashDiscountable=" + lHasSumCashDiscountable
 								+ ", SumInvoicedCashDiscountable=" + DataTypeFunctions.Str(cSumInvoicedCashDiscountable)
 								+ " WHERE OpenItemID=" + frs.get_Item("OpenItemID").lValue.ToString();
-							DataMethods.glDBExecute(oClientInfo, sSql);
+							DataMethods2.glDBExecute(oClientInfo, sSql);
 						}
 						else
 						{
@@ -539,10 +540,10 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 								+ " SET SumInvoiced=0, SumPayed=0, SumCashDiscount=0, SumCashDiscountInternal=0"
 								+ ", SumInvoicedInternal=0, SumPayedInternal=0, Completed=-1, HasSumCashDiscountable=0, SumInvoicedCashDiscountable=0"
 								+ " WHERE OpenItemID=" + frs.get_Item("OpenItemID").lValue.ToString();
-							DataMethods.glDBExecute(oClientInfo, sSql);
+							DataMethods2.glDBExecute(oClientInfo, sSql);
 						}
 						// set the booking id to zero, whne there were more than one openitem in one booking
-						DataMethods.glDBUpdate(oClientInfo, "tdOpenItemsDebtMain", "BookingID=0"
+						DataMethods2.glDBUpdate(oClientInfo, "tdOpenItemsDebtMain", "BookingID=0"
 							, "BookingID=" + lBookingID.ToString()
 							+ " AND BookingSource=" + lBookingSource.ToString()
 							+ " AND OpenItemID=" + lOpenItemID.ToString()
@@ -557,7 +558,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 							+ " AND OpenItemID=" + lOpenItemID, 
 							wfEnumDataSources.wfDataSourceData);
 						if (bExistsBatch)	// open item will be modifyied
-							DataMethods.glDBUpdate(oClientInfo, "tdDebitAdviceBatchPos", "OpenItemChanged=-1"
+							DataMethods2.glDBUpdate(oClientInfo, "tdDebitAdviceBatchPos", "OpenItemChanged=-1"
 								, "OpenItemID=" + lOpenItemID.ToString());
 						else
 							// will be deleted in tdDebitAdviceBatchPos, empty line won't work
@@ -571,13 +572,13 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 
 					// now delete the emptiy entries or mark them for deleting:	
 					if (bDeleteMain && sOpenItemIDs.bIsNotNullOrEmpty())
-						DataMethods.glDBDelete(oClientInfo, "tdOpenItemsDebtMain"
+						DataMethods2.glDBDelete(oClientInfo, "tdOpenItemsDebtMain"
 							, "OpenItemID IN (" + sOpenItemIDs + ")"
 							+ "AND NOT EXISTS(SELECT OpenItemID FROM tdOpenItemsDebtSub "
 							+ " WHERE tdOpenItemsDebtSub.OpenItemID=tdOpenItemsDebtMain.OpenItemID)"
 							);
 					if (sOpenItemIDs.bIsNotNullOrEmpty())
-						DataMethods.glDBDelete(oClientInfo, "tdDebitAdviceBatchPos", "ProcessFlag<>" + (int)wfEnumDebitAdviceBatchProcessFlags.wfDebitAdviceBatchDone
+						DataMethods2.glDBDelete(oClientInfo, "tdDebitAdviceBatchPos", "ProcessFlag<>" + (int)wfEnumDebitAdviceBatchProcessFlags.wfDebitAdviceBatchDone
 							+ " AND OpenItemID IN (" + sOpenItemIDs + ")");
 
 					bDeleted = oClientInfo.oDataConn.gbCommitTrans(oClientInfo);
@@ -728,19 +729,19 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 					bool bResult = false;
 					if (lOpenItemID == 0)
 					{
-						oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Laden der OP-Informationen."));
+						oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Laden der OP-Informationen."));
 					}
 					else if (!DataTypeFunctions.gbDate(dtPaymentDate))
 					{
-						oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Zahldatum nicht angegeben oder falsch formatiert."));
+						oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Zahldatum nicht angegeben oder falsch formatiert."));
 					}
 					else if (sCurrUnit.bIsNullOrEmpty())
 					{
-						oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler bei der Übermittlung der Währung."));
+						oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler bei der Übermittlung der Währung."));
 					}
 					else if (!bCompleted && cPayment == 0)
 					{
-						oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Bitte geben Sie einen Zahlbetrag an."));
+						oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie einen Zahlbetrag an."));
 					}
 					else
 					{
@@ -750,9 +751,9 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 
 					if (!bResult)
 					{
-						string sError = "(" + oClientInfo.gsTranslate("Beleg") + " " + sDocumentNumber;
+						string sError = "(" + Dictionary.gsTranslate(oClientInfo, "Beleg") + " " + sDocumentNumber;
 						if (lOpenItemID != 0)
-							sError += ", " + oClientInfo.gsTranslate("OP-Nr.") + " " + DataMethods.gsGetDBValue(oClientInfo
+							sError += ", " + Dictionary.gsTranslate(oClientInfo, "OP-Nr.") + " " + DataMethods.gsGetDBValue(oClientInfo
 								, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + lOpenItemID
 								, "", wfEnumDataSources.wfDataSourceData) + ")";
 						sError += ")";
@@ -901,7 +902,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdOpenItemsDebtMain"
 					, "OpenItemID=" + lOpenItemID.ToString(), "", wfEnumDataSources.wfDataSourceData);
 				// home currency:
-				sPeriodCurrUnit = oClientInfo.gsCurrUnitInternal(Period.glDate2Period(oClientInfo, dtBookingDate));
+				sPeriodCurrUnit = Currencies.gsCurrUnitInternal(oClientInfo, Period.glDate2Period(oClientInfo, dtBookingDate));
 
 				// convert the external data
 				if (sCurrUnitExternal == sPeriodCurrUnit)
@@ -921,9 +922,9 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				else
 				{
 					if (bFixCurrAmount) cPaymentInternal = cPaymentInternalPos;
-					else cPaymentInternal = oClientInfo.gcCurrConvert(cPaymentExternal + cCashDiscountExternal
+					else cPaymentInternal = Currencies.gcCurrConvert(oClientInfo, cPaymentExternal + cCashDiscountExternal
 						, dtBookingDate, sCurrUnitExternal, 0, sPeriodCurrUnit, 0, true);
-					cCashDiscountInternal = oClientInfo.gcCurrConvert(cCashDiscountExternal
+					cCashDiscountInternal = Currencies.gcCurrConvert(oClientInfo, cCashDiscountExternal
 						, dtBookingDate, sCurrUnitExternal, 0, sPeriodCurrUnit, 0, true);
 				}
 
@@ -940,9 +941,9 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				}
 				else
 				{
-					cPayment = oClientInfo.gcCurrConvert(cPaymentExternal
+					cPayment = Currencies.gcCurrConvert(oClientInfo, cPaymentExternal
 						, dtBookingDate, sCurrUnitExternal, 0, sCurrUnit, 0, true);
-					cCashDiscount = oClientInfo.gcCurrConvert(cCashDiscountExternal
+					cCashDiscount = Currencies.gcCurrConvert(oClientInfo, cCashDiscountExternal
 						, dtBookingDate, sCurrUnitExternal, 0, sCurrUnit, 0, true);
 				}
 
@@ -971,7 +972,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				// Failures before this point need no rollback.
 				oClientInfo.oDataConn.gbBeginTrans(oClientInfo);
 				bOrderOpen = true;
-				DataMethods.glDBExecute(oClientInfo, sSql);
+				DataMethods2.glDBExecute(oClientInfo, sSql);
 
 				// if the OpenItem has another currency than the payment we have to register a new OpenItemSub
 				// entry:
@@ -991,7 +992,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 					decimal cInvoicedInternalOfOrder;
 					double dCurrRateOfOpenItem;
 					int lOpenItemSubIDCancel;
-					sDocumentNrIntern = sDocumentNumber + " (" + oClientInfo.gsTranslate("W-Korr.") + ")";
+					sDocumentNrIntern = sDocumentNumber + " (" + Dictionary.gsTranslate(oClientInfo, "W-Korr.") + ")";
 					sDocumentNrIntern = StringFunctions.Left(sDocumentNrIntern, 50);
 					//sypeicher in WAE:
 					rs = DataMethods.grsGetDBRecordset(oClientInfo
@@ -1006,9 +1007,9 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 							// The item's rate comes from its totals, SumInvoiced against
 							// SumInvoicedInternal. A zero SumInvoiced would give no rate, so the
 							// correction is skipped in that case.
-							dCurrRateOfOpenItem = oClientInfo.gdCalcCurrRate(dtBookingDate, sCurrUnit
+							dCurrRateOfOpenItem = Currencies.gdCalcCurrRate(oClientInfo, dtBookingDate, sCurrUnit
 								, rs.get_Item("SumInvoiced").cValue, rs.get_Item("SumInvoicedInternal").cValue);
-							cInvoicedInternalOfOrder = oClientInfo.gcCurrConvert(
+							cInvoicedInternalOfOrder = Currencies.gcCurrConvert(oClientInfo, 
 								(cPaymentExternal + cCashDiscountExternal)
 								, dtBookingDate, sCurrUnitExternal
 								, dCurrRateOfOpenItem, "", 0, true);
@@ -1035,7 +1036,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 								+ "," + 0.ToString()
 								+ "," + DataTools.gsStr2Sql(sDocumentNrIntern)
 								+ ")";
-							DataMethods.glDBExecute(oClientInfo, sSql);
+							DataMethods2.glDBExecute(oClientInfo, sSql);
 
 						}
 					}
@@ -1061,7 +1062,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 						- rs.get_Item("SumCashDiscount").cValue;
 					// The remainder is converted at the payment date, while the correction below
 					// uses the booking date.
-					cRemainInternal = oClientInfo.gcCurrConvert(cRemain, dtPaymentDate, sCurrUnit, 0, "", 0, true);
+					cRemainInternal = Currencies.gcCurrConvert(oClientInfo, cRemain, dtPaymentDate, sCurrUnit, 0, "", 0, true);
 					DataMethods2.glDBUpdate(oClientInfo, "tdOpenItemsDebtSub"
 						, "Invoiced=" + DataTypeFunctions.Str(-cRemain) + " ,InvoicedInternal=" + DataTypeFunctions.Str(-cRemainInternal)
 						, "OpenItemSubID=" + lOpenItemSubID.ToString());
@@ -1071,7 +1072,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 						string sDocumentNrIntern;
 						double dCurrRateOfOpenItem;
 						int lOpenItemSubIDCancel;
-						sDocumentNrIntern = sDocumentNumber + " (" + oClientInfo.gsTranslate("W-Korr.") + ")";
+						sDocumentNrIntern = sDocumentNumber + " (" + Dictionary.gsTranslate(oClientInfo, "W-Korr.") + ")";
 						sDocumentNrIntern = StringFunctions.Left(sDocumentNrIntern, 50);
 						Recordset rsCurr = DataMethods.grsGetDBRecordset(oClientInfo
 							, "InitialDate,SumInvoiced,SumInvoicedInternal"
@@ -1084,9 +1085,9 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 							// computed from the main-row totals read into rsCurr.
 							if (rs.get_Item("SumInvoiced").cValue != 0)
 							{
-								dCurrRateOfOpenItem = oClientInfo.gdCalcCurrRate(dtBookingDate, sCurrUnit
+								dCurrRateOfOpenItem = Currencies.gdCalcCurrRate(oClientInfo, dtBookingDate, sCurrUnit
 									, rsCurr.get_Item("SumInvoiced").cValue, rsCurr.get_Item("SumInvoicedInternal").cValue);
-								cCancellingInternal = oClientInfo.gcCurrConvert(cRemain
+								cCancellingInternal = Currencies.gcCurrConvert(oClientInfo, cRemain
 									, dtBookingDate, sCurrUnitExternal
 									, dCurrRateOfOpenItem, "", 0, true);
 								// This is the home value of the remainder at today's rate minus
@@ -1112,7 +1113,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 									+ "," + 0.ToString()
 									+ "," + DataTools.gsStr2Sql(sDocumentNrIntern)
 									+ ")";
-								DataMethods.glDBExecute(oClientInfo, sSql);
+								DataMethods2.glDBExecute(oClientInfo, sSql);
 
 							}
 						}
@@ -1126,7 +1127,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 						+ ", SumInvoicedInternal=" + DataTypeFunctions.Str(rs.get_Item("SumInvoicedInternal").cValue
 						- cRemainInternal + cCancellingInternal)
 						+ ", Completed=-1 WHERE OpenItemID=" + lOpenItemID.ToString();
-					DataMethods.glDBExecute(oClientInfo, sSql);
+					DataMethods2.glDBExecute(oClientInfo, sSql);
 				}
 				else
 				{
@@ -1142,7 +1143,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 						+ ", SumPayedInternal=" + DataTypeFunctions.Str(rs.get_Fields("SumPayedInternal").cValue)
 						+ ", Completed=" + DataTypeFunctions.glCInt(bCompleted)
 						+ " WHERE OpenItemID=" + lOpenItemID.ToString();
-					DataMethods.glDBExecute(oClientInfo, sSql);
+					DataMethods2.glDBExecute(oClientInfo, sSql);
 				}
 
 				// A transfer item is queued only outside FMS. FMS callers are expected to handle
@@ -1261,25 +1262,25 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				, "OpenItemID=" + lSourceID, "", "", wfEnumDataSources.wfDataSourceData);
 			if (rsSource.EOF || rsTarget.EOF)
 			{
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Laden der OP-Informationen."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Laden der OP-Informationen."));
 				return false;
 			}
 			if (rsSource.get_Item("CustomerID").lValue != rsTarget.get_Item("CustomerID").lValue)
 			{
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Es können nur Offene Posten des gleichen Kunden"
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Es können nur Offene Posten des gleichen Kunden"
 					+ " zusammengefasst werden."));
 				return false;
 			}
 			if (rsSource.get_Item("CurrUnit").sValue != rsTarget.get_Item("CurrUnit").sValue)
 			{
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Es können nur Offene Posten mit der"
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Es können nur Offene Posten mit der"
 					+ " gleichen Währung zusammengefasst werden."));
 				return false;
 			}
 			if (rsSource.get_Item("VATNotDue").lValue == (int)wfEnumArvOpenItemsDebtVATNotDue.Prepayment
 				|| rsTarget.get_Item("VATNotDue").lValue == (int)wfEnumArvOpenItemsDebtVATNotDue.Prepayment)
 			{
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Offene Posten aus Anzahlungsrechnungen"
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Offene Posten aus Anzahlungsrechnungen"
 					+ " können nicht zusammengefasst werden."));
 				return false;
 			}
@@ -1318,7 +1319,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			DateTime dtBookingDate = oClientInfo.oClientProperties.dtBookingDate;
 
 			oClientInfo.oDataConn.gbBeginTrans(oClientInfo);
-			sDocumentNrTarget = oClientInfo.gsTranslate("Umbuchung nach") + " " + rsTarget.get_Item("OpenItemNr").sValue ;
+			sDocumentNrTarget = Dictionary.gsTranslate(oClientInfo, "Umbuchung nach") + " " + rsTarget.get_Item("OpenItemNr").sValue ;
 			sDocumentNrTarget = StringFunctions.Left(sDocumentNrTarget, 50);
 
 			lSubSourceID = RecordID.glGetNextRecordID(oClientInfo, "tdOpenItemsDebtSub");
@@ -1339,7 +1340,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			DataMethods2.glDBExecutePQ(oClientInfo,  sSql, oParams);
 
 			//Quelle:
-			sDocumentNrSource = oClientInfo.gsTranslate("Umbuchung von") + " " + rsSource.get_Item("OpenItemNr").sValue ;
+			sDocumentNrSource = Dictionary.gsTranslate(oClientInfo, "Umbuchung von") + " " + rsSource.get_Item("OpenItemNr").sValue ;
 			sDocumentNrSource = StringFunctions.Left(sDocumentNrSource, 50);
 
 			lSubTargetID = RecordID.glGetNextRecordID(oClientInfo, "tdOpenItemsDebtSub");
@@ -1366,7 +1367,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			if (rsSource.EOF)
 			{
 				oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);	//******** Rollback
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Abschließen des Ursprungs-OP."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Abschließen des Ursprungs-OP."));
 				return false;
 			}
 
@@ -1379,7 +1380,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				+ ",SumInvoicedInternal=" + DataTypeFunctions.Str(rsSource.get_Fields("SumInvoicedInternal").cValue)
 				+ ",Completed=" + DataTypeFunctions.glCInt(bCompleted)
 				+ " WHERE OpenItemID=" + lSourceID.ToString();
-			DataMethods.glDBExecute(oClientInfo, sSql);
+			DataMethods2.glDBExecute(oClientInfo, sSql);
 
 			sSql = "SELECT Sum(Payed) AS SumPayed, Sum(CashDiscount) AS SumCashDiscount"
 				+ ", Sum(CashDiscountInternal) AS SumCashDiscountInternal"
@@ -1391,7 +1392,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			if (rsTarget.EOF)
 			{
 				oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);			//******** Rollback
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Abschließen des Ziel-OP."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Abschließen des Ziel-OP."));
 				return false;
 			}
 
@@ -1404,7 +1405,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				+ ",SumPayedInternal=" + DataTypeFunctions.Str(rsTarget.get_Fields("SumPayedInternal").cValue)
 				+ ",Completed=" + DataTypeFunctions.glCInt(bCompleted)
 				+ " WHERE OpenItemID=" + lTargetID.ToString();
-			DataMethods.glDBExecute(oClientInfo, sSql);
+			DataMethods2.glDBExecute(oClientInfo, sSql);
 
 			// This runs only when the target is now settled in item currency and the FMS edition
 			// is present. A home-currency residue left after settlement is the exchange-rate
@@ -1417,7 +1418,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 					- rsTarget.get_Item("SumCashDiscountInternal").cValue;
 				// The residue only matters when the item currency differs from the home currency.
 				// The comparison ignores letter case.
-				if (StringFunctions.LCase(sCurrUnit) != StringFunctions.LCase(oClientInfo.gsCurrUnitInternal(-1))
+				if (StringFunctions.LCase(sCurrUnit) != StringFunctions.LCase(Currencies.gsCurrUnitInternal(oClientInfo, -1))
 					&& cCancellingInternal != 0)
 				{
 					// The win/loss booking has to succeed before the internal amounts are reduced.
@@ -1426,15 +1427,15 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 					if (!bBookWinLoss)
 					{
 						oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
-						oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Verbuchen der Kursdifferenz."));
+						oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Verbuchen der Kursdifferenz."));
 						return false;
 					}
 					sSql = " UPDATE tdOpenItemsDebtSub SET InvoicedInternal=InvoicedInternal - "
 						+ cCancellingInternal.gs2Sql() + " WHERE OpenItemSubID=" + lSubTargetID.ToString();
-					DataMethods.glDBExecute(oClientInfo, sSql);
+					DataMethods2.glDBExecute(oClientInfo, sSql);
 					sSql = " UPDATE tdOpenItemsDebtMain SET SumInvoicedInternal=SumInvoicedInternal - "
 						+ cCancellingInternal.gs2Sql() + " WHERE OpenItemID=" + lTargetID.ToString();
-					DataMethods.glDBExecute(oClientInfo, sSql);
+					DataMethods2.glDBExecute(oClientInfo, sSql);
 				}
 			}
 
@@ -1478,7 +1479,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			int lSubID = lOpenItemSubID;
 			if (lSubID == 0)
 			{
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler bei der Übergabe der zu löschenden Buchung."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler bei der Übergabe der zu löschenden Buchung."));
 				return false;
 			}
 
@@ -1486,12 +1487,12 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			rs = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID,BookingID,BookingSource,BookingDate,InvoicedExternal,PayedExternal", "tdOpenItemsDebtSub", "OpenItemSubID=" + lSubID, "", "", wfEnumDataSources.wfDataSourceData);
 			if (rs.EOF)
 			{
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Lesen der zu löschenden Buchung."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Lesen der zu löschenden Buchung."));
 				return false;
 			}
 			if (!(rs.get_Item("BookingSource").lValue == (int)wfEnumBookingSources.wfBookingSourceCombineDebt))
 			{
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Diese Buchung wurde nicht durch eine Op-Verrechnung erstellt."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Diese Buchung wurde nicht durch eine Op-Verrechnung erstellt."));
 				return false;
 			}
 
@@ -1512,7 +1513,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 						rs.get_Item("InvoicedExternal").cValue).gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
 			if (lOpenItemSubIDTarget == 0)
 			{
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Ermitteln der Gegenbuchung."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Ermitteln der Gegenbuchung."));
 				return false;
 			}
 
@@ -1524,7 +1525,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			if (!TransferAccounting.FMS.OpenItemBooking.gbDeleteOpenItemCombineDebtCurrRateWinLoss(oClientInfo, lSubID, lOpenItemSubIDTarget))
 			{
 				oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);	//******** Rollback
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Löschen der zugehörigen Kursdifferenzbuchung."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Löschen der zugehörigen Kursdifferenzbuchung."));
 				return false;
 			}
 
@@ -1538,7 +1539,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			if (rs.EOF)
 			{
 				oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);		//******** Rollback
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Abschließen des Ursprungs-OP."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Abschließen des Ursprungs-OP."));
 				return false;
 			}
 
@@ -1551,7 +1552,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				+ ",SumInvoicedInternal=" + DataTypeFunctions.Str(rs.get_Fields("SumInvoicedInternal").cValue)
 				+ ",Completed=" + DataTypeFunctions.glCInt(bCompleted)
 				+ " WHERE OpenItemID=" + lOpenItemID;
-			DataMethods.glDBExecute(oClientInfo, sSql);
+			DataMethods2.glDBExecute(oClientInfo, sSql);
 			//lBookingID:
 			sSql = "SELECT Sum(Payed) AS SumPayed, Sum(CashDiscount) AS SumCashDiscount, Sum(CashDiscountInternal) AS SumCashDiscountInternal,Sum(PayedInternal) AS SumPayedInternal, SUM(InvoicedInternal) AS SumInvoicedInternal, SUM(Invoiced) AS SumInvoiced FROM tdOpenItemsDebtSub WHERE OpenItemID=" + lBookingID;
 
@@ -1560,7 +1561,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			if (rs.EOF)
 			{
 				oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);		//******** Rollback
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Abschließen des Ziel-OP."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Abschließen des Ziel-OP."));
 				return false;
 			}
 
@@ -1573,7 +1574,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				+ ",SumPayedInternal=" + DataTypeFunctions.Str(rs.get_Fields("SumPayedInternal").cValue)
 				+ ",Completed=" + DataTypeFunctions.glCInt(bCompleted)
 				+ " WHERE OpenItemID=" + lBookingID;
-			DataMethods.glDBExecute(oClientInfo, sSql);
+			DataMethods2.glDBExecute(oClientInfo, sSql);
 			DataMethods2.glDBUpdate(oClientInfo, "tdDebitAdviceBatchPos", "OpenItemChanged=-1"
 				, "OpenItemID=" + lOpenItemID.ToString());
 			DataMethods2.glDBUpdate(oClientInfo, "tdPaymentDebtBatchPos", "OpenItemChanged=-1"
@@ -1607,7 +1608,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				, "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfDataSourceData);
 			if (rs.EOF)
 			{
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Laden der OP-Informationen."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Laden der OP-Informationen."));
 				return false;
 			}
 
@@ -1625,7 +1626,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			else
 			{
 				cRemain = cPayment;
-				cRemainInternal = oClientInfo.gcCurrConvert(cRemain, dtBookingDate, sCurrUnit, 0, "", 0, true);
+				cRemainInternal = Currencies.gcCurrConvert(oClientInfo, cRemain, dtBookingDate, sCurrUnit, 0, "", 0, true);
 			}
 
 			// With nothing open in either currency, no sub row is written. The item is only
@@ -1640,7 +1641,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 
 			oClientInfo.oDataConn.gbBeginTrans(oClientInfo);
 
-			string sDocumentNrIntern = oClientInfo.gsTranslate("Zahlung") + " "
+			string sDocumentNrIntern = Dictionary.gsTranslate(oClientInfo, "Zahlung") + " "
 				+ rs.get_Item("OpenItemNr").sValue;
 			sDocumentNrIntern = StringFunctions.Left(sDocumentNrIntern, 50);
 			lOpenItemSubID = RecordID.glGetNextRecordID(oClientInfo, "tdOpenItemsDebtSub");
@@ -1668,7 +1669,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			if (rs.EOF)
 			{
 				oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);		//******** Rollback
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Abschließen des OP."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Abschließen des OP."));
 				return false;
 			}
 
@@ -1682,7 +1683,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				+ ",SumPayedInternal=" + DataTypeFunctions.Str(rs.get_Fields("SumPayedInternal").cValue)
 				+ ",Completed=" + DataTypeFunctions.glCInt(bCompleted)
 				+ " WHERE OpenItemID=" + lOpenItemID.ToString();
-			DataMethods.glDBExecute(oClientInfo, sSql);
+			DataMethods2.glDBExecute(oClientInfo, sSql);
 			DataMethods2.glDBUpdate(oClientInfo, "tdDebitAdviceBatchPos", "OpenItemChanged=-1", "OpenItemID=" + lOpenItemID.ToString());
 			DataMethods2.glDBUpdate(oClientInfo, "tdPaymentDebtBatchPos", "OpenItemChanged=-1", "OpenItemID=" + lOpenItemID.ToString());
 
@@ -1702,7 +1703,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			int lSubID = lOpenItemSubID;
 			if (lSubID == 0)
 			{
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler bei der Übergabe der zu löschenden Buchung."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler bei der Übergabe der zu löschenden Buchung."));
 				return false;
 			}
 
@@ -1710,12 +1711,12 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			rs = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemID,BookingID,BookingSource,BookingDate,InvoicedExternal,PayedExternal", "tdOpenItemsDebtSub", "OpenItemSubID=" + lSubID, "", "", wfEnumDataSources.wfDataSourceData);
 			if (rs.EOF)
 			{
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Lesen der zu löschenden Buchung."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Lesen der zu löschenden Buchung."));
 				return false;
 			}
 			if (!(rs.get_Item("BookingSource").lValue == (int)wfEnumBookingSources.wfBookingSourceClean))
 			{
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Diese Buchung wurde nicht durch eine Op-Bereinigung erstellt."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Diese Buchung wurde nicht durch eine Op-Bereinigung erstellt."));
 				return false;
 			}
 
@@ -1729,7 +1730,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			if (rs.EOF)
 			{
 				oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);		//******** Rollback
-				oClientInfo.oErrors.bAdd(oClientInfo.gsTranslate("Fehler beim Abschließen des OP."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Abschließen des OP."));
 				return false;
 			}
 
@@ -1744,7 +1745,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 				+ ",SumInvoicedInternal=" + DataTypeFunctions.Str(rs.get_Fields("SumInvoicedInternal").cValue)
 				+ ",Completed=" + DataTypeFunctions.glCInt(bCompleted)
 				+ " WHERE OpenItemID=" + lOpenItemID;
-			DataMethods.glDBExecute(oClientInfo, sSql);
+			DataMethods2.glDBExecute(oClientInfo, sSql);
 			DataMethods2.glDBUpdate(oClientInfo, "tdDebitAdviceBatchPos", "OpenItemChanged=-1"
 				, "OpenItemID=" + lOpenItemID.ToString());
 			DataMethods2.glDBUpdate(oClientInfo, "tdPaymentDebtBatchPos", "OpenItemChanged=-1"

@@ -38,7 +38,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             string sRessource = "";
 
             // Lock for Updating
-            if (!SysLocks.gbSetSysLock(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumSysLockTypes.wfEnumSysLockTransferAccounting, "WorkplaceStart", "UpdateOpenItemsCashDiscount", ref sRessource))
+            if (!SysLocks.gbSetSysLock(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumSysLockTypes.wfSysLockTypeExclusive, "WorkplaceStart", "UpdateOpenItemsCashDiscount", ref sRessource))
                 return;
 
             // Marks the conversion as started before any rows change.

@@ -34,6 +34,10 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
         /// <summary>
         /// wfBookingSourceClean
         /// </summary>
-        wfBookingSourceClean
+        wfBookingSourceClean,
+
+        wfBookingSourceSalesOrder = wfBookingSourceERP,
+        wfBookingSourceBookingSession = wfBookingSourceFMS,
+        wfBookingSourceCombineDebt = wfBookingSourceCombine
     }
 }

@@ -40,7 +40,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
 
 
             rsCond = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdReminderConditions", "ReminderType>0", "", "ConditionID",
-                                                    PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                    Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (rsCond.EOF)
             {
                 sErr = "Keine Mahnkonditionen vorhanden.";
@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                 for ( i = lLevels; i >= 1; i--)
                 {
                     rsLvl = DataMethods.grsGetDBRecordset(oClientInfo, "PaymentPeriod", "tdReminderLevels", "ReminderCondition=" + rsCond.get_Fields("ConditionID").sValue +
-                                                            " AND LevelNumber=" + i, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                            " AND LevelNumber=" + i, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (rsLvl.EOF)
                     {
                         sErr = "Mahnstufe $1 für Mahnkondition '$2' fehlt.";
@@ -239,7 +239,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                                                 sClause += " AND tdCustomers.CustomerGroup=" + sParentValue.gs2Sql();
                                         else
                                         {
-                                            sTmp = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sParentValue.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                            sTmp = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + sParentValue.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                                             if (sTmp.bIsNotNullOrEmpty())
                                                 sClause += " AND (tdCustomers.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (sTmp + "%").gs2Sql() + "))";
                                             else
@@ -423,7 +423,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                                     {
                                         lReminderCond = DataMethods.glGetDBValue(oClientInfo, "ReminderCondition", 
                                                             "tdCustomerGroups", "CustomerGroupName="
-                                                            + sTmp.gs2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                            + sTmp.gs2Sql(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                                         if (lReminderCond > 0)
                                         {
                                             break;
@@ -431,7 +431,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                                         
                                         sSql = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", 
                                                             "tdCustomerGroups", "CustomerGroupName=" + sTmp.gs2Sql(), 
-                                                            "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                            "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                                         // A tree path shorter than ten characters is treated as
                                         // top level, so the walk stops without a condition.
                                         if (StringFunctions.Len(sSql) < 10)
@@ -443,7 +443,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                                         // the parent group's path. The loop climbs until a group
                                         // with a condition is found.
                                         sSql = StringFunctions.Left(sSql, StringFunctions.Len(sSql) - 5);
-                                        sTmp = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + sSql.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                        sTmp = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupName", "tdCustomerGroups", "CustomerGroupTree=" + sSql.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                                     }
 
                                     if (lReminderCond > 0)
@@ -652,7 +652,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
 
                 
 
-                Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sTable, sJoins, sClause, "", "r.ReminderID,r.CustomerID",PublicEnums.wfEnumDataSources.wfDataSourceData);
+                Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sTable, sJoins, sClause, "", "r.ReminderID,r.CustomerID",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 QueryParams p = new QueryParams();
 
                 if ( !rs.EOF)
@@ -678,7 +678,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                             lLastreminderLevel -= 1;
                         // The current notice is excluded, so the date comes from the remaining
                         // notices only. With none left the default date is used.
-                        dtLastReminderDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(DueDate)", "tdReminderResults r INNER JOIN tdReminderResultsPos p ON r.ReminderID=p.ReminderID", "ISNULL(r.[State],0)<>2 AND p.OpenItemID=" + lOpenItemID + " AND p.ReminderID<>" + lReminderId, new System.DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        dtLastReminderDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(DueDate)", "tdReminderResults r INNER JOIN tdReminderResultsPos p ON r.ReminderID=p.ReminderID", "ISNULL(r.[State],0)<>2 AND p.OpenItemID=" + lOpenItemID + " AND p.ReminderID<>" + lReminderId, new System.DateTime(), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         
                         p.AddParamInt("OpenItemID",  lOpenItemID );
                         if ( lLastreminderLevel == 0 )
@@ -798,7 +798,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                     string sJoin = "tdCustomers c INNER JOIN tdReminderSources s ON c.CustomerID=s.CustomerID INNER JOIN tdReminderLevels l ON l.LevelID=s.ReminderLevel";
                     string sWhere = "c.IsFreezed=0 AND s.CreateReminder=-1 AND (s.SumInvoiced-s.SumPayed)>0 AND l.DeliveryFreeze=-1 "
                     + " AND s.BatchID=" + lBatchID;
-                    FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "c.CustomerID", sJoin, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "c.CustomerID", sJoin, sWhere, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!frs.EOF)
                     {
                         int lCustomerID = frs[0].lValue;
@@ -957,7 +957,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
             sUser = oClientInfo.oClientProperties.sCurrentUser;
             sUserDesc = User.gsGetUserDesc(oClientInfo);
             dtBookingDate = oClientInfo.oClientProperties.dtBookingDate;
-            lCount = DataMethods.glGetDBCount(oClientInfo, "tdReminderBatches", "UserName = " + sUser.gs2Sql() + " AND CreationDate = " + DataTools.gsDate2Sql(dtBookingDate), "*", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            lCount = DataMethods.glGetDBCount(oClientInfo, "tdReminderBatches", "UserName = " + sUser.gs2Sql() + " AND CreationDate = " + DataTools.gsDate2Sql(dtBookingDate), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             sCnt = StringFunctions.Format(lCount + 1, "000");
             sDesc = sUserDesc + " - " + dtBookingDate.ToShortDateString() + " - " + sCnt;
 
@@ -997,7 +997,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
 
             var oQParam = new QueryParams("OpenItemID", lOpenItemID);
             rsRS = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "OpenItemSubID,DocumentDate,Invoiced,Payed,CashDiscount", "tdOpenItemsDebtSub",
-                                                        "OpenItemID=@OpenItemID", oQParam, "", "OpenItemSubID", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                        "OpenItemID=@OpenItemID", oQParam, "", "OpenItemSubID", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!rsRS.EOF)
             {
                 decimal cBalance = 0;
@@ -1112,7 +1112,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                                                 "tdReminderResults r " +
                                                 "INNER JOIN tdCustomers c ON r.CustomerID=c.CustomerID",
                                                 "r.BatchID=" + lBatchID, "", "",
-                                                PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rs.EOF)
             {
 

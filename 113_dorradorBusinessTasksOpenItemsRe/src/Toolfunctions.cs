@@ -33,8 +33,8 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
             }
             if (sPlaceHolder != null)
             {
-                lBatchID = DataMethods.glGetDBValue(oClientInfo, "BatchID", "tdReminderResults", "ReminderID=" + lReminderID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
-                dtPaymentDate = DataMethods.gdtGetDBValue(oClientInfo, "IncomingPaymentsDate", "tdReminderBatches", "BatchID=" + lBatchID.ToString(), new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData);
+                lBatchID = DataMethods.glGetDBValue(oClientInfo, "BatchID", "tdReminderResults", "ReminderID=" + lReminderID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                dtPaymentDate = DataMethods.gdtGetDBValue(oClientInfo, "IncomingPaymentsDate", "tdReminderBatches", "BatchID=" + lBatchID.ToString(), new DateTime(), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // An unset or invalid stored date turns into an empty string rather than a default
                 // date.
                 if (DataTypeFunctions.gbDate(dtPaymentDate))
@@ -58,7 +58,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
             }
             if (sPlaceHolder != null)
             {
-                int lCustomerID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdReminderResults", "ReminderId=" + lReminderID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                int lCustomerID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdReminderResults", "ReminderId=" + lReminderID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sText = StringFunctions.Replace(sText, sPlaceHolder, gsGetPreviousReminderDate(oClientInfo, lReminderID, lCustomerID), true);
             }
             // Frist [Tage]
@@ -70,8 +70,8 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
             }
             if (sPlaceHolder != null)
             {
-                lLevelID = DataMethods.glGetDBValue(oClientInfo, "LevelID", "tdReminderResults", "ReminderID=" + lReminderID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
-                lPaymentPeriod = DataMethods.glGetDBValue(oClientInfo, "PaymentPeriod", "tdReminderLevels", "LevelID=" + lLevelID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                lLevelID = DataMethods.glGetDBValue(oClientInfo, "LevelID", "tdReminderResults", "ReminderID=" + lReminderID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                lPaymentPeriod = DataMethods.glGetDBValue(oClientInfo, "PaymentPeriod", "tdReminderLevels", "LevelID=" + lLevelID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sValue = lPaymentPeriod.ToString();
                 sText = StringFunctions.Replace(sText, sPlaceHolder, sValue, true);
             }
@@ -86,16 +86,16 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
             {
                 // The batch lookup is skipped when the $ZahlungBis$ block has already loaded it; 0
                 // means it has not been read yet or was not found.
-                if (lBatchID == 0) lBatchID = DataMethods.glGetDBValue(oClientInfo, "BatchID", "tdReminderResults", "ReminderID=" + lReminderID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
-                dtPaymentDate = DataMethods.gdtGetDBValue(oClientInfo, "ProcessDate", "tdReminderBatches", "BatchID=" + lBatchID.ToString(), new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (lBatchID == 0) lBatchID = DataMethods.glGetDBValue(oClientInfo, "BatchID", "tdReminderResults", "ReminderID=" + lReminderID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                dtPaymentDate = DataMethods.gdtGetDBValue(oClientInfo, "ProcessDate", "tdReminderBatches", "BatchID=" + lBatchID.ToString(), new DateTime(), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // Falls back to the creation date when the run has no valid process date.
                 if (!DataTypeFunctions.gbDate(dtPaymentDate))
-                    dtPaymentDate = DataMethods.gdtGetDBValue(oClientInfo, "CreationDate", "tdReminderBatches", "BatchID=" + lBatchID.ToString(), new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData);
-                if (lLevelID == 0) lLevelID = DataMethods.glGetDBValue(oClientInfo, "LevelID", "tdReminderResults", "ReminderID=" + lReminderID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    dtPaymentDate = DataMethods.gdtGetDBValue(oClientInfo, "CreationDate", "tdReminderBatches", "BatchID=" + lBatchID.ToString(), new DateTime(), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (lLevelID == 0) lLevelID = DataMethods.glGetDBValue(oClientInfo, "LevelID", "tdReminderResults", "ReminderID=" + lReminderID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // Reuses the period read for $Frist$ when that placeholder was present, so both
                 // placeholders show the same number of days; a stored period of 0 is simply looked
                 // up again.
-                if (lPaymentPeriod == 0) lPaymentPeriod = DataMethods.glGetDBValue(oClientInfo, "PaymentPeriod", "tdReminderLevels", "LevelID=" + lLevelID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (lPaymentPeriod == 0) lPaymentPeriod = DataMethods.glGetDBValue(oClientInfo, "PaymentPeriod", "tdReminderLevels", "LevelID=" + lLevelID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // The due date is the run date plus the level's period, e.g. a run on 03.03 with a
                 // 14-day period gives 17.03, printed in the current culture's short date format.
                 sValue = dtPaymentDate.AddDays(lPaymentPeriod).ToShortDateString();
@@ -110,7 +110,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                 string sValue;
                 // The contact's form of address takes priority, and the customer address's is used
                 // when it is null; if neither exists, $1 is replaced by an empty string.
-                sValue = DataMethods.gsGetDBValue(oClientInfo, "COALESCE(co.FormOfAddress, a.FormOfAddress)", "tdReminderResults r LEFT JOIN tdCustomers cu INNER JOIN tdAddresses a on a.AddressID=cu.AddressID ON cu.CustomerID=r.CustomerID LEFT JOIN tdContacts co ON co.ContactID=r.ContactID", "r.ReminderId=" + lReminderID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                sValue = DataMethods.gsGetDBValue(oClientInfo, "COALESCE(co.FormOfAddress, a.FormOfAddress)", "tdReminderResults r LEFT JOIN tdCustomers cu INNER JOIN tdAddresses a on a.AddressID=cu.AddressID ON cu.CustomerID=r.CustomerID LEFT JOIN tdContacts co ON co.ContactID=r.ContactID", "r.ReminderId=" + lReminderID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sFormOfAddress = StringFunctions.Replace(sFormOfAddress, "$1", sValue, true);
             }
             return sFormOfAddress;
@@ -124,7 +124,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
 			DateTime sReminderDate;
 			// Takes the latest position due date from this customer's other reminders, leaving out
 			// the current one and those in state 2; a null state counts as 0.
-			sReminderDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(p.DueDate)", "tdReminderResults r INNER JOIN tdReminderResultsPos p ON r.ReminderID=p.ReminderID", "ISNULL(r.[State],0)<>2 AND r.CustomerID=" + lCustomerID.ToString() + " AND r.ReminderId<>" + lLastReminderID.ToString(), new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData);
+			sReminderDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(p.DueDate)", "tdReminderResults r INNER JOIN tdReminderResultsPos p ON r.ReminderID=p.ReminderID", "ISNULL(r.[State],0)<>2 AND r.CustomerID=" + lCustomerID.ToString() + " AND r.ReminderId<>" + lLastReminderID.ToString(), new DateTime(), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (DataTypeFunctions.gbDate(sReminderDate))
             {
 				return sReminderDate.ToShortDateString();

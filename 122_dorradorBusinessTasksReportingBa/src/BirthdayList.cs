@@ -42,11 +42,11 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			bool bShowYearOfBirth = XmlFunctions.gsGetXMLText(sParams, "chkShowYearOfBirth").bIsNotNullOrEmpty();
 			if (!bShowYearOfBirth)
 			{
-				enStyle =  wfIRptInterface.PublicEnums.wfEnumStyles.SecondLine;
+				enStyle =  wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleDateNoYear;
 			}
 			if (!Permissions.gbCheckTaskPermission(oClientInfo, "DSGVO_Birthday", ""))
 			{
-				enStyle = wfIRptInterface.PublicEnums.wfEnumStyles.Hidden;
+				enStyle = wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden;
 			}
 			rptHead.gAddItem("80","Geburtstag", wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", (int)enStyle);
 			if(bShowAge) rptHead.gAddItem("40","wird",wfIRptInterface.PublicEnums.wfEnumAligns.Right);

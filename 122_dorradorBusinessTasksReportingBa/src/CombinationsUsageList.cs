@@ -19,7 +19,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 		string dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.gsGetRptInfoString(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			string functionReturnValue = "";
-			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfEnumRptUserSelectionString)
+			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
 				int lProductID;
 				int.TryParse(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""), out lProductID);

@@ -25,7 +25,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 		{
 			string sText = "";
 
-			if(nInfoString == PublicEnums.wfEnumRptInfoStrings.InfoStringUsrDef1)
+			if(nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
 				//Kundenartikelliste nach Kunde gruppiert
 
@@ -56,47 +56,47 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			if(mbNoGroups(oClientInfo, sParams))
 			{
 				//if NoGroups: add Customer stuff to header 
-				oRptHeader.gAddItem("80", "Kundennummer", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFAll);
-				oRptHeader.gAddItem("150", "Kundenkurzbez.", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFAll);
+				oRptHeader.gAddItem("80", "Kundennummer", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+				oRptHeader.gAddItem("150", "Kundenkurzbez.", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
 			}
 			//Produkt
-			oRptHeader.gAddItem("120", "Artikelnummer", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFAll);
-			oRptHeader.gAddItem("120", "Hersteller-Artikelnr.", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
-			oRptHeader.gAddItem("*", "Artikelkurzbez.", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFAll);
-			oRptHeader.gAddItem("120", "Artikelbez.", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
-			oRptHeader.gAddItem("120", "Artikelbez." + "2", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
+			oRptHeader.gAddItem("120", "Artikelnummer", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("120", "Hersteller-Artikelnr.", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("*", "Artikelkurzbez.", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("120", "Artikelbez.", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("120", "Artikelbez." + "2", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
 			//Variante
 			if(bHasAttributeModul)
-				oRptHeader.gAddItem("120", "Variante", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFAll);
+				oRptHeader.gAddItem("120", "Variante", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
 			else
-				oRptHeader.gAddItem("120", "Variante", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFWord);
+				oRptHeader.gAddItem("120", "Variante", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
 
 			//Preis
-			oRptHeader.gAddItem("100", "EAN-Nummer", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFAll);
-			oRptHeader.gAddItem("120", "Referenznummer", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFAll);
-			oRptHeader.gAddItem("120", "Kundenbez.", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
-			oRptHeader.gAddItem("120", "Kundenbez." + "2", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
-			oRptHeader.gAddItem("120", "Verwendete Bez.", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
-			oRptHeader.gAddItem("120", "Verwendete Bez." + "2", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
-			oRptHeader.gAddItem("120", "Kunden-Langtext", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
-			oRptHeader.gAddItem("120", "Artikel-Langtext", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
-			oRptHeader.gAddItem("100", "Preiseinheit", PublicEnums.wfEnumAligns.wfRptAlignRight,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
-			oRptHeader.gAddItem("120", "Preis", PublicEnums.wfEnumAligns.wfRptAlignRight,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFAll);
-			oRptHeader.gAddItem("120", "Währung", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFAll);
-			oRptHeader.gAddItem("120", "Ab Menge", PublicEnums.wfEnumAligns.wfRptAlignRight,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFAll);
-			oRptHeader.gAddItem("50", "ME", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFAll);
-			oRptHeader.gAddItem("50", "BME/VME", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
-			oRptHeader.gAddItem("120", "Vereinbarungsdatum", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFAll);
+			oRptHeader.gAddItem("100", "EAN-Nummer", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("120", "Referenznummer", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("120", "Kundenbez.", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("120", "Kundenbez." + "2", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("120", "Verwendete Bez.", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("120", "Verwendete Bez." + "2", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("120", "Kunden-Langtext", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("120", "Artikel-Langtext", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("100", "Preiseinheit", PublicEnums.wfEnumAligns.wfRptAlignRight,"", 0);
+			oRptHeader.gAddItem("120", "Preis", PublicEnums.wfEnumAligns.wfRptAlignRight,"", 0);
+			oRptHeader.gAddItem("120", "Währung", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("120", "Ab Menge", PublicEnums.wfEnumAligns.wfRptAlignRight,"", 0);
+			oRptHeader.gAddItem("50", "ME", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("50", "BME/VME", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("120", "Vereinbarungsdatum", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
 
 			//Gewicht
-			oRptHeader.gAddItem("120", "Int.Wert", PublicEnums.wfEnumAligns.wfRptAlignRight,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
+			oRptHeader.gAddItem("120", "Int.Wert", PublicEnums.wfEnumAligns.wfRptAlignRight,"", 0);
 
-			oRptHeader.gAddItem("80", "Gewicht", PublicEnums.wfEnumAligns.wfRptAlignRight,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
-			oRptHeader.gAddItem("80", "Netttogewicht", PublicEnums.wfEnumAligns.wfRptAlignRight,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
-			oRptHeader.gAddItem("50", "GE", PublicEnums.wfEnumAligns.wfRptAlignRight, "", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
+			oRptHeader.gAddItem("80", "Gewicht", PublicEnums.wfEnumAligns.wfRptAlignRight,"", 0);
+			oRptHeader.gAddItem("80", "Netttogewicht", PublicEnums.wfEnumAligns.wfRptAlignRight,"", 0);
+			oRptHeader.gAddItem("50", "GE", PublicEnums.wfEnumAligns.wfRptAlignRight, "", 0);
 			
-			oRptHeader.gAddItem("250", "Artikel-Memotext", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
-			oRptHeader.gAddItem("80", "Artikelbild", PublicEnums.wfEnumAligns.wfRptAlignCenter,"", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
+			oRptHeader.gAddItem("250", "Artikel-Memotext", PublicEnums.wfEnumAligns.wfRptAlignLeft,"", 0);
+			oRptHeader.gAddItem("80", "Artikelbild", PublicEnums.wfEnumAligns.wfRptAlignCenter,"", 0);
 
 			//Attributes
 			ReportingTools.gAddAttributeColumns(oClientInfo, 2000, oRptHeader, true, "tdProducts.ProductID", ref sAttrFields, ref sAttrTables);
@@ -170,7 +170,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 					if(lDocID != 0)
 					{
 						bool bPermission;
-						bPermission = DocPermissions.gbCheckDocPermission(oClientInfo, lDocID, DocPermissions.AccessRightsEnum.wfPERMDocViewing);
+						bPermission = DocPermissions.gbCheckDocPermission(oClientInfo, lDocID, DocPermissions.AccessRightsEnum.PermRead);
 					
 						if (bPermission)
 						{

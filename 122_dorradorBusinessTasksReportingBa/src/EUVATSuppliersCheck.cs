@@ -1,9 +1,9 @@
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
-using dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
+using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.PublicEnums;
+using static dorrador.Sys.Main.PublicEnums;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 using System.Text;
@@ -106,7 +106,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
             string sSource = "tdSuppliers c left join tdEUVATCheck on c.SupplierID=tdEUVATCheck.SupplierID left join tdEUVATErrorCode on tdEUVATCheck.EUVATErrorCode=tdEUVATErrorCode.CodeID";
             string sClause = msGetClause(oClientInfo, sParams);
-            var oRS = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect.ToString(), sSource, sClause, orderByClause: sOrderBy);
+            var oRS = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect.ToString(), sSource, sClause, sOrder: sOrderBy);
 
             if (ReportingTools.gbSettingShowCol(oClientInfo, "EUVATSuppliersCheck", "Anmerkung"))
             { 
@@ -134,14 +134,14 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
         {
             string sTemp = string.Empty;
 
-            if (nInfoString == wfEnumRptInfoStrings.wfFirstPageHeaderRight)
+            if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 var oCusRs = DataMethods.grsGetDBRecordset(oClientInfo, "SupplierNumber,Matchcode", "tdSuppliers INNER JOIN tdAddresses ON tdAddresses.AddressID = tdSuppliers.AddressID", "SupplierID=" + XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "").gs2Sql());
                 if (!oCusRs.EOF)
                 {
                     var sDesc = new string[] { "Lieferantennummer", "Kurzbezeichnung" };
                     Dictionary.gbTranslateArray(oClientInfo, ref sDesc);
-                    sTemp = sDesc[0] + ": " + oCusRs.Fields("SupplierNumber").sValue + " $entitySuppliers$; " + sDesc[1] + ": " + oCusRs.Fields("Matchcode").sValue;
+                    sTemp = sDesc[0] + ": " + oCusRs.get_Fields("SupplierNumber").sValue + " $entitySuppliers$; " + sDesc[1] + ": " + oCusRs.get_Fields("Matchcode").sValue;
                 }
             }
 

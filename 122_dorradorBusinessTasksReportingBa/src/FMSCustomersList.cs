@@ -48,8 +48,8 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			rptHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);		
 			rptHeader.gAddItem("200", "Zusatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);		
 			rptHeader.gAddItem("40", "Land", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);		
-			rptHeader.gAddItem("40", "PLZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumRptHeaderStyle.wfRptCenter);		
-			rptHeader.gAddItem("100", "Ort", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumRptHeaderStyle.wfRptCenter);		
+			rptHeader.gAddItem("40", "PLZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);		
+			rptHeader.gAddItem("100", "Ort", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);		
 			rptHeader.gAddItem("160", "Kundengruppe", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);		
 			rptHeader.gAddItem("60", "Kreditlimit", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);		
 			rptHeader.gAddItem("160", "Steuergebiet", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);		
@@ -59,10 +59,10 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			rptHeader.gAddItem("100", "Erlöscode", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);		
 			rptHeader.gAddItem("100", "Sammelkonto", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);		
 			rptHeader.gAddItem("40", "Inaktiv", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignCenter, "", 0);		
-			rptHeader.gAddItem("100", "Kostenstelle", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumRptHeaderStyle.wfRptCenter);		
-			rptHeader.gAddItem("100", "Kostenträger", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumRptHeaderStyle.wfRptCenter);		
-			rptHeader.gAddItem("100", "Datev-Ktonr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumRptHeaderStyle.wfRptCenter);		
-			rptHeader.gAddItem("120", "Betriebsstätte", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumRptHeaderStyle.wfRptCenter);	
+			rptHeader.gAddItem("100", "Kostenstelle", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);		
+			rptHeader.gAddItem("100", "Kostenträger", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);		
+			rptHeader.gAddItem("100", "Datev-Ktonr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);		
+			rptHeader.gAddItem("120", "Betriebsstätte", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);	
 			
 			return rptHeader;
 		}

@@ -59,11 +59,11 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			rptHeader.gAddItem("100", "Direkt bebuchbar", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignCenter, "", 0);
 			rptHeader.gAddItem("120", "Betriebsstätte", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
 			rptHeader.gAddItem("60", "Inaktiv", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignCenter, "", 0);
-			rptHeader.gAddItem("100", "Kostenrechnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignCenter, "", wfIRptInterface.PublicEnums.wfEnumRptHeaderStyle.wfRptCenter);			
-			rptHeader.gAddItem("100", "Kostenstelle", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumRptHeaderStyle.wfRptCenter);			
-			rptHeader.gAddItem("100", "Kostenträger", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumRptHeaderStyle.wfRptCenter);			
-			rptHeader.gAddItem("80", "DATEV-Ktnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumRptHeaderStyle.wfRptCenter);		
-			rptHeader.gAddItem("80", "DATEV-Auto", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignCenter, "", wfIRptInterface.PublicEnums.wfEnumRptHeaderStyle.wfRptCenter);		
+			rptHeader.gAddItem("100", "Kostenrechnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignCenter, "", 0);			
+			rptHeader.gAddItem("100", "Kostenstelle", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);			
+			rptHeader.gAddItem("100", "Kostenträger", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);			
+			rptHeader.gAddItem("80", "DATEV-Ktnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);		
+			rptHeader.gAddItem("80", "DATEV-Auto", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignCenter, "", 0);		
 			return rptHeader;
 		}
 

@@ -5,8 +5,8 @@ using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
-using static dorrador.Sys.Tools.Trapping;
 using static dorrador.Sys.Data.Extensions;
+using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.BaseLists
 {
@@ -17,7 +17,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             var lRecordCount = DataMethods.glGetDBCount(oClientInfo, "tdSuppliers Sup INNER JOIN tdAddresses Adr ON Adr.AddressID=Sup.AddressID ", msGetClause(oClientInfo, sParams));
             if (lRecordCount > 0)
             {
-                var lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+                var lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return ((lRecordCount - 1) / lPageSize) + 1;
             }
 
@@ -66,7 +66,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             var sSort = "";
             var sLenderCountry = "";
 
-            var lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+            var lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             sClause = msGetClause(oClientInfo, sParams);
             sClause = DataTools.gsClauseAnd(sClause, "TBP.SalesTax=0");

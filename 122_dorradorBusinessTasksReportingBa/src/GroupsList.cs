@@ -6,8 +6,8 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
-using static dorrador.Sys.Tools.Trapping;
 using static dorrador.Sys.Data.Extensions;
+using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.BaseLists
 {
@@ -77,7 +77,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             var sStmt = "";
             var sClause = "";
             var sOrder = "";
-            var lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+            var lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
             switch (XmlFunctions.gsGetXMLText(sParams, "cboMode"))
@@ -249,7 +249,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
             if (lRecordCount > 0)
             {
-                var lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+                var lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return ((lRecordCount - 1) / lPageSize) + 1;
             }
 

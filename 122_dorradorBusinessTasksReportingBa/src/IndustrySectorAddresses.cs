@@ -32,13 +32,13 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			oRptHeader.gAddItem("100", "Adresse", PublicEnums.wfEnumAligns.wfRptAlignLeft);
 			oRptHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfRptAlignLeft);
 			oRptHeader.gAddItem("200", "Name", PublicEnums.wfEnumAligns.wfRptAlignLeft);
-			oRptHeader.gAddItem("200", "Name (Zusatz)", PublicEnums.wfEnumAligns.wfRptAlignLeft, "", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
+			oRptHeader.gAddItem("200", "Name (Zusatz)", PublicEnums.wfEnumAligns.wfRptAlignLeft, "", 0);
 			oRptHeader.gAddItem("200", "PLZ", PublicEnums.wfEnumAligns.wfRptAlignLeft);
 			oRptHeader.gAddItem("200", "Ort", PublicEnums.wfEnumAligns.wfRptAlignLeft);
 			oRptHeader.gAddItem("200", "Straße", PublicEnums.wfEnumAligns.wfRptAlignLeft);
 			oRptHeader.gAddItem("200", "Tel1", PublicEnums.wfEnumAligns.wfRptAlignLeft);
 			oRptHeader.gAddItem("200", "Tel2", PublicEnums.wfEnumAligns.wfRptAlignLeft);
-			oRptHeader.gAddItem("200", "Marketingkennz.", PublicEnums.wfEnumAligns.wfRptAlignLeft, "", PublicEnums.wfEnumRptMultilanguageFields.wfEnumRMLFNone);
+			oRptHeader.gAddItem("200", "Marketingkennz.", PublicEnums.wfEnumAligns.wfRptAlignLeft, "", 0);
 
 			oRptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 

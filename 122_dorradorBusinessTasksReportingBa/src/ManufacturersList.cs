@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
         string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfEnumRptInfoStrings nInfoString)
         {
             string sResult = "";
-            if (nInfoString == wfEnumRptInfoStrings.wfRptGroupValue)
+            if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle)
                 sResult = DataMethods.gsGetDBValue(oClientInfo, "ManufacturerName", "tdManufacturers", "ManufacturerID=" + XmlFunctions.gsGetXMLText(sParams, "RptGroupValue").gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (sResult.bIsNotNullOrEmpty())
                 return sResult + "$entityManufacturers$";

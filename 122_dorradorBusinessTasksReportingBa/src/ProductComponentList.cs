@@ -109,14 +109,14 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
         {
             string sInfo = "";
 
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.isGroupInfo)
+            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 Recordset oRst = DataMethods.grsGetDBRecordset(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + XmlFunctions.gsGetXMLText(sParams, "RptGroupValue").gs2Sql(), "", "", DataEnums.wfEnumDataSources.wfDataSourceData);
                 if (!oRst.EOF)
                 {
                     string[] sTranslations = { "Artikelnummer" };
                     Dictionary.gbTranslateArray(oClientInfo, ref sTranslations);
-                    sInfo = sTranslations[0] + ": " + oRst.Fields["ProductNumber"].sValue;
+                    sInfo = sTranslations[0] + ": " + oRst.get_Fields("ProductNumber").sValue;
                     oRst = null;
                 }
             }

@@ -33,21 +33,21 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
             string sInfo = "";
 
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.isGroupInfo)
+            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 Recordset oRst = DataMethods.grsGetDBRecordset(oClientInfo, "ProductNumber,ManufacturerNumber,Matchcode,BaseUnit", "tdProducts", "ProductID=" + XmlFunctions.gsGetXMLText(sParams, "RptGroupValue").gs2Sql(), "", "" , DataEnums.wfEnumDataSources.wfDataSourceData);
                 if (!oRst.EOF)
                 {
-                    string sNumber = oRst.Fields["ManufacturerNumber"].sValue;
+                    string sNumber = oRst.get_Fields("ManufacturerNumber").sValue;
 
                     string[] sTranslations = { "Artikelnummer", "Hersteller-Artikelnummer", "Kurzbezeichnung", "Basismengeneinheit" };
                     Dictionary.gbTranslateArray(oClientInfo, ref sTranslations);
-                    sInfo = sTranslations[0] + ": " + oRst.Fields["ProductNumber"].sValue + " $entityProducts$; ";
+                    sInfo = sTranslations[0] + ": " + oRst.get_Fields("ProductNumber").sValue + " $entityProducts$; ";
                     if (!String.IsNullOrEmpty(sNumber))
-                        sInfo = sInfo + sTranslations[1] + ": " + oRst.Fields["ManufacturerNumber"].sValue + "; ";
+                        sInfo = sInfo + sTranslations[1] + ": " + oRst.get_Fields("ManufacturerNumber").sValue + "; ";
                     
-                    sInfo += sTranslations[2] + ": " + oRst.Fields["Matchcode"].sValue + "; "
-                        + sTranslations[3] + ": " + oRst.Fields["BaseUnit"].sValue;
+                    sInfo += sTranslations[2] + ": " + oRst.get_Fields("Matchcode").sValue + "; "
+                        + sTranslations[3] + ": " + oRst.get_Fields("BaseUnit").sValue;
                 }
             }
 
@@ -67,17 +67,17 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             if (bNoGroups)
             {
                 oHeader.gAddItem("80", "Artikelnummer", PublicEnums.wfEnumAligns.alLeft);
-                oHeader.gAddItem("100", "Hersteller-Artikelnummer", PublicEnums.wfEnumAligns.alLeft, "", PublicEnums.wfEnumPrintOptions.poFiller);
+                oHeader.gAddItem("100", "Hersteller-Artikelnummer", PublicEnums.wfEnumAligns.alLeft, "", 0);
                 oHeader.gAddItem("150", "Kurzbezeichnung", PublicEnums.wfEnumAligns.alLeft);
             }
             oHeader.gAddItem("100", "Kundennummer", PublicEnums.wfEnumAligns.alLeft);
             oHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.alLeft);
             oHeader.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.alLeft);
 
-            oHeader.gAddItem("100", "Artikel-Kundenbez.", PublicEnums.wfEnumAligns.alLeft, "", PublicEnums.wfEnumPrintOptions.poFiller);
-            oHeader.gAddItem("100", "Kunden-Langtext", PublicEnums.wfEnumAligns.alLeft, "", PublicEnums.wfEnumPrintOptions.poFiller);
+            oHeader.gAddItem("100", "Artikel-Kundenbez.", PublicEnums.wfEnumAligns.alLeft, "", 0);
+            oHeader.gAddItem("100", "Kunden-Langtext", PublicEnums.wfEnumAligns.alLeft, "", 0);
             // Artikel
-            oHeader.gAddItem("100", "Artikel-Langtext", PublicEnums.wfEnumAligns.alLeft, "", PublicEnums.wfEnumPrintOptions.poFiller);
+            oHeader.gAddItem("100", "Artikel-Langtext", PublicEnums.wfEnumAligns.alLeft, "", 0);
             oHeader.gAddItem("100", "Referenznummer", PublicEnums.wfEnumAligns.alLeft);
 
             // ProductCustomerPrices
@@ -85,7 +85,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             oHeader.gAddItem("100", "Währung", PublicEnums.wfEnumAligns.alLeft);
             oHeader.gAddItem("100", "Ab Menge", PublicEnums.wfEnumAligns.alRight);
 
-            oHeader.gAddItem("50", "BME/VME", PublicEnums.wfEnumAligns.alLeft, "", PublicEnums.wfEnumPrintOptions.poFiller);
+            oHeader.gAddItem("50", "BME/VME", PublicEnums.wfEnumAligns.alLeft, "", 0);
             oHeader.gAddItem("100", "Vereinbarungsdatum", PublicEnums.wfEnumAligns.alLeft, ""); 
 
             oHeader.gbTranslateDescriptions(oClientInfo, "", "*");

@@ -22,7 +22,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 		string wfIRptInterface.IRptInterface.gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			string sGetRptInfoString = "";
-			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoHeader)
+			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
 				Sys.Data.Recordset rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "ProductNumber,Matchcode,BaseUnit", "tdProducts", "ProductID=" + Tools.DataTypeFunctions.glCInt(Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (!rs.EOF)
@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             decimal mindestbestellmengeInBasismengenEinheit = default(decimal);
             int lLinesPerPage = default(int);
             string sSQL = string.Empty;
-            lLinesPerPage = Main.Settings.glGetPageSize(oClientInfo);
+            lLinesPerPage = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string header =
             "SELECT tdProductSuppliers.ProductID AS RptGroupValue, tdProducts.ProductNumber, tdProducts.BaseUnit, tdProductSuppliers.SupplierID AS EntitySuppliers, tdSuppliers.SupplierNumber, tdAddresses.Matchcode, tdProductSuppliers.ProductPurchaseNumber, tdProductSuppliers.Price, tdProductSuppliers.CurrUnit ,tdProductSuppliers.PriceUnit ,tdProductSuppliers.Discount, CAST(0 AS MONEY) AS CostPrice, tdProductSuppliers.ProcurementTime, tdProductSuppliers.MinQuantity, tdProductSuppliers.PurchaseUnit AS HIDDENPurchaseUnit ,tdProductSuppliers.PriceDecimals AS HIDDENPriceDecimals ,tdProducts.ProcurementTime, tdProducts.MainSupplier AS HiddenMainSupplier, '' AS IsMainSupplier ,tdProductSuppliers.DescriptionText,tdProductSuppliers.PriceDate, tdProductSuppliers.BundleQuantity,tdManufacturers.ManufacturerName";
 
@@ -183,7 +183,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             lCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, sSQL, sClause, "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lCount > 0)
             {
-                lPageLen = Main.Settings.glGetPageSize(oClientInfo);
+                lPageLen = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return ((lCount - 1) / lPageLen + 1);
             }
             else

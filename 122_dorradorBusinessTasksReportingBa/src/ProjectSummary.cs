@@ -14,7 +14,7 @@ string wfIRptInterface.IRptInterface.gsGetRptCaption(Sys.Data.ClientInfo oClient
 
 string wfIRptInterface.IRptInterface.gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 {  
-  if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRIS_GroupHeaderRight)
+  if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
   {
     int lProjectID = System.Convert.ToInt32(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
     Sys.Data.Recordset rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo,
@@ -42,7 +42,7 @@ string wfIRptInterface.IRptInterface.gsGetRptInfoString(Sys.Data.ClientInfo oCli
       sb.Append(" - " + Sys.Main.Dictionary.gsTranslate(oClientInfo, "Projektphase:") + rs.get_Fields("ProjectState").sValue);
       return (sb.ToString());
     }//if rs.EOF
-  }//if ==wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRIS_GroupHeaderRight
+  }//if ==wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle
   return string.Empty;
 }//gsGetRptInfoString
 

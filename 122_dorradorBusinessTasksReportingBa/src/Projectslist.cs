@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
         {
             int lProjectID;
             string sRetValue = "";
-            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptGroupInfoString)
+            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 lProjectID = Convert.ToInt32(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));
                 Recordset rsProject = DataMethods.grsGetDBRecordset(oClientInfo, "tdProjects.ProjectNumber,tdProjects.Matchcode as Description,tdCustomers.CustomerNumber,tdAddresses.Matchcode," +

@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
         {
             string functionReturnValue = "";
 
-            if ((nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.rptGroupHeaderStart))
+            if ((nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle))
             {
                 Recordset rsDB;
                 rsDB = DataMethods.grsGetDBRecordset(oClientInfo, "RepresentativeNumber,Matchcode",
@@ -201,7 +201,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             // Berechtigungsklauseln
             string sPermClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Customers");
 
-            if (Extensions.bIsNotNullOrEmpty(sPermClause))
+            if (Sys.Data.Extensions.bIsNotNullOrEmpty(sPermClause))
             {
                 sPermClause = StringFunctions.Replace(sPermClause, "tdCustomers.", "c.", false);
                 sClause = DataTools.gsClauseAnd(sClause, sPermClause);

@@ -25,7 +25,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
         {
             string functionReturnValue = null;
             functionReturnValue = "";
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfInfoString)
+            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 Recordset rsAddress = DataMethods.grsGetDBRecordset(oClientInfo, "SupplierNumber,Matchcode", "tdSuppliers INNER JOIN tdAddresses ON tdAddresses.AddressID = tdSuppliers.AddressID", "SupplierID=" + XmlFunctions.gsGetXMLText(sParams, "RptGroupValue").glCInt());
                 if (!rsAddress.EOF)
@@ -61,25 +61,25 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
             go.gAddItem("100", "Artikelnummer", PublicEnums.wfEnumAligns.wfAlignLeft);
             go.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfAlignLeft);
-            go.gAddItem("100", "Bezeichnung", PublicEnums.wfEnumAligns.wfAlignLeft, "", (int)PublicEnums.wfEnumRptHeaderFlags.wfHeaderFlagTranslated);
-            go.gAddItem("100", "Bezeichnung(Zusatz)", PublicEnums.wfEnumAligns.wfAlignLeft, "", (int)PublicEnums.wfEnumRptHeaderFlags.wfHeaderFlagTranslated);
-            go.gAddItem("100", "Hersteller-Nr.", PublicEnums.wfEnumAligns.wfAlignLeft, "", (int)PublicEnums.wfEnumRptHeaderFlags.wfHeaderFlagTranslated);
+            go.gAddItem("100", "Bezeichnung", PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
+            go.gAddItem("100", "Bezeichnung(Zusatz)", PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
+            go.gAddItem("100", "Hersteller-Nr.", PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
             go.gAddItem("100", "Bestellnummer", PublicEnums.wfEnumAligns.wfAlignLeft);
-            go.gAddItem("80",  "Preis", PublicEnums.wfEnumAligns.wfAlignRight, "", (int)PublicEnums.wfEnumRptHeaderFlags.wfHeaderFlagConverted);
+            go.gAddItem("80",  "Preis", PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
             go.gAddItem("50",  "Wkz", PublicEnums.wfEnumAligns.wfAlignLeft);
             go.gAddItem("50",  "PE", PublicEnums.wfEnumAligns.wfAlignRight);
             go.gAddItem("50",  "ME", PublicEnums.wfEnumAligns.wfAlignRight);
             go.gAddItem("80",  "Rabatt", PublicEnums.wfEnumAligns.wfAlignRight);
-            go.gAddItem("100", "Einstandspreis", PublicEnums.wfEnumAligns.wfAlignRight, "", (int)PublicEnums.wfEnumRptHeaderFlags.wfHeaderFlagConverted);
+            go.gAddItem("100", "Einstandspreis", PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
             go.gAddItem("100", "Lieferzeit", PublicEnums.wfEnumAligns.wfAlignLeft);
             go.gAddItem("100", "Mindestbestellmenge", PublicEnums.wfEnumAligns.wfAlignRight);
-            go.gAddItem("100", "WBZ Artikel", PublicEnums.wfEnumAligns.wfAlignLeft,"", (int)PublicEnums.wfEnumRptHeaderFlags.wfHeaderFlagTranslated);
-            go.gAddItem("300", "Lieferanten-Langtext", PublicEnums.wfEnumAligns.wfAlignLeft,"", (int)PublicEnums.wfEnumRptHeaderFlags.wfHeaderFlagTranslated);
+            go.gAddItem("100", "WBZ Artikel", PublicEnums.wfEnumAligns.wfAlignLeft,"", 0);
+            go.gAddItem("300", "Lieferanten-Langtext", PublicEnums.wfEnumAligns.wfAlignLeft,"", 0);
 
-            go.gAddItem("80", "Artikelbild", PublicEnums.wfEnumAligns.wfAlignCenter, "", (int)PublicEnums.wfEnumRptHeaderFlags.wfHeaderFlagTranslated);
-            go.gAddItem("120", "Konditions-Datum", PublicEnums.wfEnumAligns.wfAlignRight,"", (int)PublicEnums.wfEnumRptHeaderFlags.wfHeaderFlagTranslated);
-            go.gAddItem("180", "Lieferanten-Gebindemenge", PublicEnums.wfEnumAligns.wfAlignRight, "", (int)PublicEnums.wfEnumRptHeaderFlags.wfHeaderFlagTranslated|(int)PublicEnums.wfEnumRptHeaderFlags.wfHeaderFlagForceWrap);
-            go.gAddItem("100", "Hersteller", PublicEnums.wfEnumAligns.wfAlignLeft,"", (int)PublicEnums.wfEnumRptHeaderFlags.wfHeaderFlagTranslated);
+            go.gAddItem("80", "Artikelbild", PublicEnums.wfEnumAligns.wfAlignCenter, "", 0);
+            go.gAddItem("120", "Konditions-Datum", PublicEnums.wfEnumAligns.wfAlignRight,"", 0);
+            go.gAddItem("180", "Lieferanten-Gebindemenge", PublicEnums.wfEnumAligns.wfAlignRight, "", 0|0);
+            go.gAddItem("100", "Hersteller", PublicEnums.wfEnumAligns.wfAlignLeft,"", 0);
 
             go.gbTranslateDescriptions(oClientInfo, "", "*");
 
@@ -154,7 +154,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                     if (lDocumentID != 0)
                     {
                         // Berechtigung zum Dokument
-                        var bPerm = DocPermissions.gbCheckDocPermission(oClientInfo, lDocumentID, DocPermissions.AccessRightsEnum.BrowseRight);
+                        var bPerm = DocPermissions.gbCheckDocPermission(oClientInfo, lDocumentID, DocPermissions.AccessRightsEnum.PermRead);
 
                         if (bPerm)
                         {

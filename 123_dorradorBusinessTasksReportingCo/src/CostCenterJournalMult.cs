@@ -1,9 +1,9 @@
 using System;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.PublicEnums;
+using static dorrador.Sys.Main.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 
@@ -34,9 +34,9 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
             }
             const string cEntity = "CostCenter";
             string psCaption = Dictionary.gsTranslate(oClientInfo, "Kostenstellenjournale von") + " " + 
-                               Entities.gsGetEntityDesc(oClientInfo, cEntity, plngCostCenterFrom, wfEnumEntityDescType.wfDescBoth) + " " + 
+                               Entities.gsGetEntityDesc(oClientInfo, cEntity, plngCostCenterFrom) + " " + 
                                Dictionary.gsTranslate(oClientInfo, "bis") + " " + 
-                               Entities.gsGetEntityDesc(oClientInfo, cEntity, plngCostCenterTo, wfEnumEntityDescType.wfDescBoth);
+                               Entities.gsGetEntityDesc(oClientInfo, cEntity, plngCostCenterTo);
             return psCaption;
         }
 
@@ -52,11 +52,11 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
             // Initialisierung
             string psInfoString = String.Empty;
             switch (nInfoString) {
-                case wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfGroup1InfoString:
+                case wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle:
                     // Gruppenstring für Gruppenkopf nach Kostenstelle
                     int pnCostCenterID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));
                     // Kostenstelle
-                    psInfoString = psInfoString + " " + Dictionary.gsTranslate(oClientInfo, "Kostenstelle:") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostCenter", pnCostCenterID, wfEnumEntityDescType.wfDescBoth);
+                    psInfoString = psInfoString + " " + Dictionary.gsTranslate(oClientInfo, "Kostenstelle:") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostCenter", pnCostCenterID);
                     // "-1" is the checked value here. The $PageBreak$ marker has to come first in
                     // the string, so it is prepended after the text has been built.
                     if (XmlFunctions.gsGetXMLText(sParams, "chkNewPage", "") == "-1") {
@@ -394,7 +394,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
             // The translated single space is prepended to the cost center description. That
             // combined text is then appended to "Summe" and passed through gsTranslate again as
             // one string.
-            string psNameGroup = Dictionary.gsTranslate(oClientInfo, " ") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostCenter", pnCostCenterID, wfEnumEntityDescType.wfDescBoth);
+            string psNameGroup = Dictionary.gsTranslate(oClientInfo, " ") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostCenter", pnCostCenterID);
             if (cboView != "Compact") {
                 poRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "");
                 poRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "");

@@ -29,7 +29,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 		{
 			// Only the group summary asks for text; the group value is the cost center ID returned
 			// as rptGroupValue by the body query.
-			if (nInfoString == wfEnumRptInfoStrings.grptinfo_GroupSummarize) {
+			if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle) {
 				string gsGetRptInfoString = Entities.gsGetEntityDesc(oClientInfo, "CostCenter", XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
 				return gsGetRptInfoString;
 			} else {

@@ -21,19 +21,19 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
             int lSupplierID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtSupplierID", ""));
 
             sReturn = Dictionary.gsTranslate(oClientInfo, "Lieferantenartikelumsätze nach Kostenstelle") 
-                    + "<br>" + Entities.gsGetEntityDesc(oClientInfo, "Suppliers", lSupplierID, Sys.Main.PublicEnums.wfEnumEntitySpecialViews.lDescription);
+                    + "<br>" + Entities.gsGetEntityDesc(oClientInfo, "Suppliers", lSupplierID);
 
             return sReturn;
         }
 
         public  string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.lAdditional)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 string sCostCenter;
                 // For the group line the group value is a cost center ID (rptGroupValue of the
                 // body), shown as its description.
-                sCostCenter = Entities.gsGetEntityDesc(oClientInfo, "CostCenter", XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""), Sys.Main.PublicEnums.wfEnumEntitySpecialViews.lDescription);
+                sCostCenter = Entities.gsGetEntityDesc(oClientInfo, "CostCenter", XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));
                 return sCostCenter;
             }
             else

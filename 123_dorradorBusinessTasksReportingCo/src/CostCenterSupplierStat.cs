@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 
 		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfEnumRptInfoStrings nInfoString)
 		{
-			if (nInfoString == wfEnumRptInfoStrings.grptinfo_GroupSummarize) {
+			if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle) {
 				// The group value is the effective cost center ID from rptGroupValue in the body
 				// query.
 				string gsGetRptInfoString = Entities.gsGetEntityDesc(oClientInfo, "CostCenter", XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));

@@ -38,8 +38,8 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
                 lCostObjectiveTo = DataMethods.glGetDBValue(oClientInfo, "CostObjectiveID", "tdCostObjectives", "CostObjectiveNumber= (select MAX(CostObjectiveNumber)  from tdCostObjectives)");
 
             string sEntityName = "CostObjectives";
-            string sCaption = Dictionary.gsTranslate(oClientInfo, "Kostenträgerjournale von") + " " + Entities.gsGetEntityDesc(oClientInfo, sEntityName, lCostObjectiveFrom, wfEnumEntityDescType.lngList) + " " +
-                Dictionary.gsTranslate(oClientInfo,"bis") + " " + Entities.gsGetEntityDesc(oClientInfo, sEntityName, lCostObjectiveTo, wfEnumEntityDescType.lngList);
+            string sCaption = Dictionary.gsTranslate(oClientInfo, "Kostenträgerjournale von") + " " + Entities.gsGetEntityDesc(oClientInfo, sEntityName, lCostObjectiveFrom) + " " +
+                Dictionary.gsTranslate(oClientInfo,"bis") + " " + Entities.gsGetEntityDesc(oClientInfo, sEntityName, lCostObjectiveTo);
             return sCaption;
         }
 
@@ -47,10 +47,10 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
         {
             string sInfoString = string.Empty;
             // Only the group text gets content. Any other info string comes back empty.
-            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.infoGroupText)
+            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 int lCostObjective = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
-                sInfoString += " " + Dictionary.gsTranslate(oClientInfo, "Kostenträger:") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostObjectives", lCostObjective, wfEnumEntityDescType.lngList);
+                sInfoString += " " + Dictionary.gsTranslate(oClientInfo, "Kostenträger:") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostObjectives", lCostObjective);
 
 
                 // A checkbox value of "-1" means checked. The "$PageBreak$" prefix makes each
@@ -82,7 +82,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
                 sReportName += "Detail";
                 oRptHeader.gAddItem("70", "Buchungsdatum", wfIRptInterface.PublicEnums.wfEnumAligns.Left);
                 oRptHeader.gAddItem("90", "Belegnr.", wfIRptInterface.PublicEnums.wfEnumAligns.Left);
-                oRptHeader.gAddItem("90", "Buchungsnr.", wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumColumnHeaderStyles.ValueAsKey);
+                oRptHeader.gAddItem("90", "Buchungsnr.", wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", 0);
                 oRptHeader.gAddItem("70", "Belegdatum", wfIRptInterface.PublicEnums.wfEnumAligns.Left);
                 oRptHeader.gAddItem("150", "Buchungstext", wfIRptInterface.PublicEnums.wfEnumAligns.Left);
             }
@@ -91,17 +91,17 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 
             oRptHeader.gAddItem("80", "Konto", wfIRptInterface.PublicEnums.wfEnumAligns.Left);
             oRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.Left);
-            oRptHeader.gAddItem("60", "Soll", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumColumnHeaderStyles.HeaderAndDesingerOnly);
-            oRptHeader.gAddItem("60", "Haben", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumColumnHeaderStyles.HeaderAndDesingerOnly);
-            oRptHeader.gAddItem("60", "Differenz", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumColumnHeaderStyles.HeaderAndDesingerOnly);
+            oRptHeader.gAddItem("60", "Soll", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
+            oRptHeader.gAddItem("60", "Haben", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
+            oRptHeader.gAddItem("60", "Differenz", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
             // The four currency columns come after the internal-currency amounts. The footers add
             // exactly four cells in the same place, either values or blanks.
             if (blnCurrency)
             {
                 oRptHeader.gAddItem("30", "Wkz", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
-                oRptHeader.gAddItem("60", "Soll", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumColumnHeaderStyles.HeaderAndDesingerOnly);
-                oRptHeader.gAddItem("60", "Haben", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumColumnHeaderStyles.HeaderAndDesingerOnly);
-                oRptHeader.gAddItem("60", "Differenz", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumColumnHeaderStyles.HeaderAndDesingerOnly);
+                oRptHeader.gAddItem("60", "Soll", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
+                oRptHeader.gAddItem("60", "Haben", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
+                oRptHeader.gAddItem("60", "Differenz", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
                 sReportName += "Curr";
             }
 
@@ -185,7 +185,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 
             string sDetailValue = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboView");
 
-            if (Extensions.bIsNullOrEmpty(sRepeatParam))
+            if (Sys.Data.Extensions.bIsNullOrEmpty(sRepeatParam))
             {
                 dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter oRptFooter = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter();
                 // Five blank cells in detail view, plus the one below, place the "Summe Total"
@@ -459,7 +459,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 
             // The label is built as "Summe" plus a translated blank plus the cost-object
             // description, and the whole text is then passed through translation again.
-            string sText = Dictionary.gsTranslate(oClientInfo, " ") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostObjectives", lCostObjective, wfEnumEntityDescType.lngList);
+            string sText = Dictionary.gsTranslate(oClientInfo, " ") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostObjectives", lCostObjective);
             if (sDetailValue != "Compact")
             {
                 oRptFooter.gAddItem("".ToString(), wfIRptInterface.PublicEnums.wfEnumAligns.Right);

@@ -1,6 +1,6 @@
 using System;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
-using dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
+using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
         {
             string sInfoString = "";
 
-            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.RptGroupHead)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 int lFrom;
                 int lTo;
@@ -126,9 +126,9 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
             {
                 oReportHeader.gAddItem("80", "Konto", wfEnumAligns.alLeft);
                 oReportHeader.gAddItem("*", "Bezeichnung", wfEnumAligns.alLeft);
-                oReportHeader.gAddItem("60", "Soll", wfEnumAligns.alRight, "", wfEnumColOptions.coTotal);
-                oReportHeader.gAddItem("60", "Haben", wfEnumAligns.alRight, "", wfEnumColOptions.coTotal);
-                oReportHeader.gAddItem("60", "Differenz", wfEnumAligns.alRight, "", wfEnumColOptions.coTotal);
+                oReportHeader.gAddItem("60", "Soll", wfEnumAligns.alRight, "", 0);
+                oReportHeader.gAddItem("60", "Haben", wfEnumAligns.alRight, "", 0);
+                oReportHeader.gAddItem("60", "Differenz", wfEnumAligns.alRight, "", 0);
 
                 sReport += "Compact";
             }
@@ -137,17 +137,17 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
                 oReportHeader.gAddItem("70", "Buchungsdatum", wfEnumAligns.alLeft);
                 oReportHeader.gAddItem("60", "Belegnr.", wfEnumAligns.alLeft);
                 oReportHeader.gAddItem("60", "Belegnr. 2", wfEnumAligns.alLeft);
-                oReportHeader.gAddItem("90", "Buchungsnr.", wfEnumAligns.alLeft, "", wfEnumColOptions.coOptional);
+                oReportHeader.gAddItem("90", "Buchungsnr.", wfEnumAligns.alLeft, "", 0);
                 oReportHeader.gAddItem("70", "Belegdatum", wfEnumAligns.alLeft);
                 oReportHeader.gAddItem("150", "Buchungstext", wfEnumAligns.alLeft);
                 oReportHeader.gAddItem("80", "Konto", wfEnumAligns.alLeft);
                 oReportHeader.gAddItem("*", "Bezeichnung", wfEnumAligns.alLeft);
-                oReportHeader.gAddItem("80", "Gegenkonto", wfEnumAligns.alLeft, "", wfEnumColOptions.coOptional);
-                oReportHeader.gAddItem("*", "Bezeichnung Gegenkonto", wfEnumAligns.alLeft, "", wfEnumColOptions.coOptional);
-                oReportHeader.gAddItem("60", "Soll", wfEnumAligns.alRight, "", wfEnumColOptions.coTotal);
-                oReportHeader.gAddItem("60", "Haben", wfEnumAligns.alRight, "", wfEnumColOptions.coTotal);
-                oReportHeader.gAddItem("60", "Differenz", wfEnumAligns.alRight, "", wfEnumColOptions.coTotal);
-                oReportHeader.gAddItem("60", "Brutto", wfEnumAligns.alRight, "", wfEnumColOptions.coOptional);
+                oReportHeader.gAddItem("80", "Gegenkonto", wfEnumAligns.alLeft, "", 0);
+                oReportHeader.gAddItem("*", "Bezeichnung Gegenkonto", wfEnumAligns.alLeft, "", 0);
+                oReportHeader.gAddItem("60", "Soll", wfEnumAligns.alRight, "", 0);
+                oReportHeader.gAddItem("60", "Haben", wfEnumAligns.alRight, "", 0);
+                oReportHeader.gAddItem("60", "Differenz", wfEnumAligns.alRight, "", 0);
+                oReportHeader.gAddItem("60", "Brutto", wfEnumAligns.alRight, "", 0);
 
                 sReport += "Detail";
             }
@@ -157,9 +157,9 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
             if (bCurr)
             {
                 oReportHeader.gAddItem("30", "Wkz", wfEnumAligns.alRight);
-                oReportHeader.gAddItem("60", "Soll", wfEnumAligns.alRight, "", wfEnumColOptions.coTotal);
-                oReportHeader.gAddItem("60", "Haben", wfEnumAligns.alRight, "", wfEnumColOptions.coTotal);
-                oReportHeader.gAddItem("60", "Differenz", wfEnumAligns.alRight, "", wfEnumColOptions.coOptional | wfEnumColOptions.coTotal);
+                oReportHeader.gAddItem("60", "Soll", wfEnumAligns.alRight, "", 0);
+                oReportHeader.gAddItem("60", "Haben", wfEnumAligns.alRight, "", 0);
+                oReportHeader.gAddItem("60", "Differenz", wfEnumAligns.alRight, "", 0 | 0);
 
                 sReport += "Curr";
             }
@@ -886,11 +886,11 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
             string sDateTo = XmlFunctions.gsGetXMLText(sParams, "txtDateTo");
 
             // A date that cannot be parsed is ignored rather than reported.
-            if (sDateFrom.IsDate())
-                sClause = sClause.gsClauseAnd("jc.BookingDate>=" + sDateFrom.gsDate2Sql());
+            if (DataTypeFunctions.gbDate(sDateFrom))
+                sClause = sClause.gsClauseAnd("jc.BookingDate>=" + DataTools.gsDate2Sql(sDateFrom));
 
-            if (sDateTo.IsDate())
-                sClause = sClause.gsClauseAnd("jc.BookingDate<=" + sDateTo.gsDate2Sql());
+            if (DataTypeFunctions.gbDate(sDateTo))
+                sClause = sClause.gsClauseAnd("jc.BookingDate<=" + DataTools.gsDate2Sql(sDateTo));
 
             // filter er Division Number
             if (XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions").bIsNullOrEmpty())

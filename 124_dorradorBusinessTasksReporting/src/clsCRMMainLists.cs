@@ -41,7 +41,7 @@ namespace dorrador.BusinessTasks.Reporting
                 oRptHeader.gAddItem("200", "Gewinner");
                 oRptHeader.gAddItem("250", "Grund");
 
-                oRptHeader.gbTranslateDescriptions(oClientInfo, header_columns: "*");
+                oRptHeader.gbTranslateDescriptions(oClientInfo, sCategory: "*");
 
                 return oRptHeader;
             }
@@ -77,8 +77,8 @@ namespace dorrador.BusinessTasks.Reporting
                 sOrder = "L.FirstContactDate";
 
                 rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, 
-                                                       from: sFrom, where: sClause, sort: sOrder, 
-                                                       select : sSelect);
+                                                       sTable: sFrom, sClause: sClause, sOrder: sOrder, 
+                                                       sFields: sSelect);
 
                 return rs;
             }
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Reporting
                         " AND LT.TransferDate = L.TransferDate ";
 
 
-                lCountRecords = DataMethods.glGetDBCount(oClientInfo, from: sFrom, where: sClause);
+                lCountRecords = DataMethods.glGetDBCount(oClientInfo, sTable: sFrom, sClause: sClause);
 
 
                 if ((lCountRecords > 0))
@@ -201,7 +201,7 @@ namespace dorrador.BusinessTasks.Reporting
                                  " INNER Join tdAddresses A ON P.AddressID = A.AddressID ";
                     sClause = " LT.PartnerID = " + lPartner;
 
-                    sPartnerMatchcode = DataMethods.gsGetDBValue(oClientInfo, select: "A.Matchcode", _from: sTableName, where: sClause);
+                    sPartnerMatchcode = DataMethods.gsGetDBValue(oClientInfo, sField: "A.Matchcode", sTable: sTableName, sClause: sClause);
 
                     sCaption = "Leadübersicht für Partner: " + sPartnerMatchcode;
                 }
@@ -212,7 +212,7 @@ namespace dorrador.BusinessTasks.Reporting
                                  " INNER Join tdAddresses A ON P.AddressID = A.AddressID ";
                     sClause = " L.SenderPartnerID = " + lSenderPartner;
 
-                    sPartnerMatchcode = DataMethods.gsGetDBValue(oClientInfo, select: "A.Matchcode", _from: sTableName, where: sClause);
+                    sPartnerMatchcode = DataMethods.gsGetDBValue(oClientInfo, sField: "A.Matchcode", sTable: sTableName, sClause: sClause);
 
                     sCaption = "Leadübersicht für Partner: " + sPartnerMatchcode;
 
@@ -244,7 +244,7 @@ namespace dorrador.BusinessTasks.Reporting
                 oRptHeader.gAddItem("100", "Leadstatus");
                 oRptHeader.gAddItem("100", "Partnerergebnis");
                 oRptHeader.gAddItem("150", "Auftragschance");
-                oRptHeader.gbTranslateDescriptions(oClientInfo, header_columns: "*");
+                oRptHeader.gbTranslateDescriptions(oClientInfo, sCategory: "*");
 
                 return oRptHeader;
             }
@@ -289,8 +289,8 @@ namespace dorrador.BusinessTasks.Reporting
 
 
                 rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize,
-                                                        select: sSelect, from: sFrom, 
-                                                        where: sClause, sort: sOrder);
+                                                        sFields: sSelect, sTable: sFrom, 
+                                                        sClause: sClause, sOrder: sOrder);
 
 
 
@@ -350,7 +350,7 @@ namespace dorrador.BusinessTasks.Reporting
                         "  tdLeadStates LST ON L.LeadState = LST.StateID LEFT OUTER JOIN " +
                         "  tdLeadSources LS ON L.LeadSource = LS.SourceID ";
 
-                lCountRecords = DataMethods.glGetDBCount(oClientInfo, from: sFrom, where: sClause);
+                lCountRecords = DataMethods.glGetDBCount(oClientInfo, sTable: sFrom, sClause: sClause);
 
 
                 if ((lCountRecords > 0))

@@ -40,7 +40,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             // $PageBreak$ as return string will cause a PageBreak before the info string will be printed.
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.RptGroup)
+            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 var rsTmp = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo,
                     "SELECT tdRepresentatives.RepresentativeNumber, tdRepresentatives.MatchcodeAdd, tdCommissionGroups.CommissionGroupDesc, tdCommissionGroups.CommissionBase " +

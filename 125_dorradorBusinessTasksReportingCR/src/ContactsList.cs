@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         string IRptInterface.gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == wfEnumRptInfoStrings.wfrpRptGroup)
+            if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 Recordset oRs;
                 string sSql;
@@ -64,13 +64,13 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
             if (XmlFunctions.gsGetXMLText(sParams, "chkGroupAddresses", "").bIsNullOrEmpty())
             {
-                oRptHeader.gAddItem("70", "Adressnummer", wfEnumAligns.wfrpLeft, "", (int)wfRptColProperties.wfrpCenterHeader);
+                oRptHeader.gAddItem("70", "Adressnummer", wfEnumAligns.wfrpLeft, "", 0);
                 oRptHeader.gAddItem("200", "Kurzbez. Adresse");
             }
 
             oRptHeader.gAddItem("*", "Betreff");
-            oRptHeader.gAddItem("110", "Datum", wfEnumAligns.wfrpLeft, "", (int)wfRptColProperties.wfrpRightAlign);
-            oRptHeader.gAddItem("100", "Adressgruppe", wfEnumAligns.wfrpLeft, "", (int)wfRptColProperties.wfrpCenterHeader);
+            oRptHeader.gAddItem("110", "Datum", wfEnumAligns.wfrpLeft, "", 0);
+            oRptHeader.gAddItem("100", "Adressgruppe", wfEnumAligns.wfrpLeft, "", 0);
             oRptHeader.gAddItem("70", "Vertreter");
             oRptHeader.gAddItem("100", "Kurzbez. Vertreter");
             oRptHeader.gAddItem("100", "Art");
@@ -79,15 +79,15 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             oRptHeader.gAddItem("100", "Benutzer");
             oRptHeader.gAddItem("100", "Ansprechpartner");
             oRptHeader.gAddItem("100", "Telefon");
-            oRptHeader.gAddItem("100", "Vertriebsprojektnr", wfEnumAligns.wfrpLeft, "", (int)wfRptColProperties.wfrpCenterHeader);
-            oRptHeader.gAddItem("100", "Vertriebsprojekt", wfEnumAligns.wfrpLeft, "", (int)wfRptColProperties.wfrpCenterHeader);
-            oRptHeader.gAddItem("100", "Projektnr", wfEnumAligns.wfrpLeft, "", (int)wfRptColProperties.wfrpCenterHeader);
-            oRptHeader.gAddItem("100", "Projekt", wfEnumAligns.wfrpLeft, "", (int)wfRptColProperties.wfrpCenterHeader);
-            oRptHeader.gAddItem("100", "E-Mail Adresse", wfEnumAligns.wfrpLeft, "", (int)wfRptColProperties.wfrpCenterHeader);
-            oRptHeader.gAddItem("100", "E-Mail ASP", wfEnumAligns.wfrpLeft, "", (int)wfRptColProperties.wfrpCenterHeader);
-            oRptHeader.gAddItem("100", "E-Mail Allg", wfEnumAligns.wfrpLeft, "", (int)wfRptColProperties.wfrpCenterHeader);
-            oRptHeader.gAddItem("100", "Anlage von", wfEnumAligns.wfrpLeft, "", (int)wfRptColProperties.wfrpCenterHeader);
-            oRptHeader.gAddItem("120", "Anlage am", wfEnumAligns.wfrpLeft, "", (int)wfRptColProperties.wfrpCenterHeader | 32);
+            oRptHeader.gAddItem("100", "Vertriebsprojektnr", wfEnumAligns.wfrpLeft, "", 0);
+            oRptHeader.gAddItem("100", "Vertriebsprojekt", wfEnumAligns.wfrpLeft, "", 0);
+            oRptHeader.gAddItem("100", "Projektnr", wfEnumAligns.wfrpLeft, "", 0);
+            oRptHeader.gAddItem("100", "Projekt", wfEnumAligns.wfrpLeft, "", 0);
+            oRptHeader.gAddItem("100", "E-Mail Adresse", wfEnumAligns.wfrpLeft, "", 0);
+            oRptHeader.gAddItem("100", "E-Mail ASP", wfEnumAligns.wfrpLeft, "", 0);
+            oRptHeader.gAddItem("100", "E-Mail Allg", wfEnumAligns.wfrpLeft, "", 0);
+            oRptHeader.gAddItem("100", "Anlage von", wfEnumAligns.wfrpLeft, "", 0);
+            oRptHeader.gAddItem("120", "Anlage am", wfEnumAligns.wfrpLeft, "", 0 | 32);
             if (XmlFunctions.gsGetXMLText(sParams, "chkShowContactDescText", "").bIsNotNullOrEmpty())
                 oRptHeader.gAddItem("200", "Beschreibung");
 
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
             bool bShowContactDescText = XmlFunctions.gsGetXMLText(sParams, "chkShowContactDescText", "").bIsNotNullOrEmpty();
 
-            sPageSize = System.Convert.ToString(Settings.glGetPageSize(oClientInfo));
+            sPageSize = System.Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
             if (XmlFunctions.gsGetXMLText(sParams, "chkGroupAddresses", "").bIsNullOrEmpty())
             {
@@ -217,7 +217,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
             if (iCount > 0)
             {
-                iPageSize = Settings.glGetPageSize(oClientInfo);
+                iPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return (iCount - 1) / iPageSize + 1;
             }
             else

@@ -22,7 +22,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
     public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
     {
       //Gruppen- oder Gesamtsummen anzeigen
-      if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoTotal)
+      if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
       {
         Recordset rs;
         var sSql = "SELECT SalesDistrictDesc FROM tdSalesDistricts WHERE SalesDistrictID=" +

@@ -37,7 +37,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoString_GroupValues)
+            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 Recordset oRs;
                 string sSql;
@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 oHeader.gAddItem("100", "Brutto (" + dorrador.Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "");
 				oHeader.gAddItem("100", "VK (" + dorrador.Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "");
                 oHeader.gAddItem("40", "Lieferdatum", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "");
-                oHeader.gAddItem("60", "Projekt", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", (int)dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumHeaderOptions.wfHeaderCmbColumn);//projectnr	
+                oHeader.gAddItem("60", "Projekt", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);//projectnr	
             }
             else
             {//details

@@ -5,6 +5,7 @@ using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using System;
+using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 
 
@@ -74,7 +75,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sSQL;
             string szTemp;
 
-            szTemp = Convert.ToString(Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting));
+            szTemp = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 
             sSQL = "SELECT tdAddresses.AddressID AS EntityAddresses, tdAddresses.AddressNumber, tdAddresses.Matchcode, tdAddresses.Name1, tdAddresses.Name2, tdAddresses.Country, tdAddresses.PostalCode, tdAddresses.City, tdAddresses.Street, tdAddresses.PhoneNr ";
             sSQL += "FROM tdAddresses ";
@@ -135,7 +136,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             lCount = rsRecordset.get_Fields("lCount").lValue;
             if (lCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
                 return ((lCount - 1) / lPageSize) + 1;
             }

@@ -6,7 +6,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Permissions;
 using static dorrador.Sys.Tools.DataTypeFunctions;
 using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
@@ -68,7 +68,7 @@ public class OppsList : IRptInterface
     string IRptInterface.gsGetRptInfoString(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
     {
         //Gibt den anzuzeigenden Infotext der Selektion zurück (wenn leer, dann wird nichts im Report eingeblendet)
-        if (nInfoString == PublicEnums.wfEnumRptInfoStrings.PageSelectionString)
+        if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
         {
             string[] vPeriods;
             string sPeriodNames;

@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo,String sParams,PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
-			if (nInfoString==PublicEnums.wfEnumRptInfoStrings.givHeaderBody1)
+			if (nInfoString==PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
 				String[] varSplit = StringFunctions.Split(Convert.ToString(GeneralProperties.gvntGetSysConstant(oClientInfo,"PeriodNames",null)),";");
 				String vntValue = XmlFunctions.gsGetXMLText(sParams,"RptGroupValue","");

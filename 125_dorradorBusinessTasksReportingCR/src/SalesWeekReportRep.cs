@@ -83,7 +83,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             // (max. 35 Zeichen lang) für den jeweiligen Enumerator zurückliefert
             switch (nInfoString)
             {
-                case PublicEnums.wfEnumRptInfoStrings.wfEnumGroupCaption:
+                case PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle:
                     // Gruppenüberschriften
 
                     int lParam = Convert.ToInt32(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));

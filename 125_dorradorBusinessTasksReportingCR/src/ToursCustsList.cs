@@ -17,11 +17,11 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 		string IRptInterface.gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
-			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfEnumRptGroupValue)
+			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
 				string sSQL = "SELECT TourDesc FROM tdTours WHERE TourID=" + Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString();
 				var oRs = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
-				var sValue = oRs.Fields("TourDesc").sValue;
+				var sValue = oRs.get_Fields("TourDesc").sValue;
 				return "$EntityTours$" + sValue;
 			}
 			else
@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 		Sys.Data.Recordset IRptInterface.grsGetRptBody(Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
 		{
-			var sPageSize = System.Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo));
+			var sPageSize = System.Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 			var sSQL = "SELECT tdCustomers.TourID AS RptGroupTourID, tdCustomers.CustomerID AS EntityCustomers, " +
 				"tdCustomers.CustomerNumber, tdAddresses.Matchcode,  tdAddresses.Country, tdAddresses.PostalCode, tdAddresses.City, tdAddresses.Street, ar.Matchcode, " +
 				"tdCustomers.LastActivity, tdAddresses.PhoneNr " + sAttrFields +
@@ -93,10 +93,10 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			var sClause = msGetClause(oClientInfo, sParams);
 			if (sClause != "") sSQL += " WHERE " + msGetClause(oClientInfo, sParams);
 			var oRs = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
-			i = oRs.Fields("Anzahl").lValue;
+			i = oRs.get_Fields("Anzahl").lValue;
 			if (i > 0)
 			{
-				l = Sys.Main.Settings.glGetPageSize(oClientInfo);
+				l = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				return (i - 1) / l + 1;
 			}
 			else

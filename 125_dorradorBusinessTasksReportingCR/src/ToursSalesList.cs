@@ -20,11 +20,11 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 		string IRptInterface.gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
-			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfEnumRptGroupValue)
+			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
 				string sSQL = "SELECT CustomerNumber, Matchcode, OrderTypeInitials, OrderNumber FROM tdSalesOrders WHERE OrderID=" + Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString();
 				var oRs = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
-				var sValue = oRs.Fields("CustomerNumber").sValue + "; " + oRs.Fields("Matchcode").sValue + "; " + oRs.Fields("OrderTypeInitials").sValue + "; " + oRs.Fields("OrderNumber").sValue;
+				var sValue = oRs.get_Fields("CustomerNumber").sValue + "; " + oRs.get_Fields("Matchcode").sValue + "; " + oRs.get_Fields("OrderTypeInitials").sValue + "; " + oRs.get_Fields("OrderNumber").sValue;
 				return "$EntitySalesOrders$" + sValue;
 			}
 			else
@@ -64,7 +64,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 		Sys.Data.Recordset IRptInterface.grsGetRptBody(Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
 		{
-			var sPageSize = Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo));
+			var sPageSize = Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 			string sSQL;
 			if (Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkDetails") == "")
 			{
@@ -111,20 +111,20 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 				oRs = null;
 				while (!oRs2.EOF)
 				{
-					var sCurrUnit = Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oRs2.Fields("hiddenBookingPeriod").lValue);
-					if (oRs2.Fields("CurrUnit").sValue != sCurrUnit)
+					var sCurrUnit = Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oRs2.get_Fields("hiddenBookingPeriod").lValue);
+					if (oRs2.get_Fields("CurrUnit").sValue != sCurrUnit)
 					{
 						double dCurrRate;
-						if (Sys.Tools.DataTypeFunctions.IsDBNull(oRs2.Fields("hiddenCurrRate").Value))
+						if (Sys.Tools.DataTypeFunctions.IsDBNull(oRs2.get_Fields("hiddenCurrRate").Value))
 						{
 							dCurrRate = 0;
 						}
 						else
 						{
-							dCurrRate = oRs2.Fields("hiddenCurrRate").dValue;
+							dCurrRate = oRs2.get_Fields("hiddenCurrRate").dValue;
 						}
-						oRs2.Fields("OwnOrderSumGross").Value = Sys.Main.Currencies.gcCurrConvert(oClientInfo, oRs2.Fields("OrderSumGross").cValue,
-							oRs2.Fields("hiddenBookingDate").dtValue, oRs2.Fields("CurrUnit").sValue, dCurrRate, sCurrUnit, 0.0, true);
+						oRs2.get_Fields("OwnOrderSumGross").Value = Sys.Main.Currencies.gcCurrConvert(oClientInfo, oRs2.get_Fields("OrderSumGross").cValue,
+							oRs2.get_Fields("hiddenBookingDate").dtValue, oRs2.get_Fields("CurrUnit").sValue, dCurrRate, sCurrUnit, 0.0, true);
 					}
 					oRs2.MoveNext();
 				}
@@ -161,7 +161,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 				objRet.gAddItem(string.Empty, PublicEnums.wfEnumAligns.wfEnumAlignRight); // Währung
 				objRet.gAddItem(string.Empty, PublicEnums.wfEnumAligns.wfEnumAlignRight); // Lieferdatum
 			}
-			objRet.gAddItem(Sys.Tools.StringFunctions.Format(oRs.Fields("WeightSum").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfEnumAlignRight);
+			objRet.gAddItem(Sys.Tools.StringFunctions.Format(oRs.get_Fields("WeightSum").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfEnumAlignRight);
 			return objRet;
 		}
 
@@ -185,13 +185,13 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			var sClause = msGetClause(oClientInfo, sParams, true);
 			if (sClause != "") sSQL += " WHERE " + msGetClause(oClientInfo, sParams, true);
 			var oRs = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
-			i = oRs.Fields("Anzahl").lValue;
+			i = oRs.get_Fields("Anzahl").lValue;
 			string sTourID = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboTourID");
 			if (sTourID == "")
 				i = 0;
 			if (i > 0)
 			{
-				l = Sys.Main.Settings.glGetPageSize(oClientInfo);
+				l = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				return (i - 1) / l + 1;
 			}
 			else

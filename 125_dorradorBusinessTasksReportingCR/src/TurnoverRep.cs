@@ -40,7 +40,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             sCurrency = XmlFunctions.gsGetXMLText(sParams, "cboCurrency", "");
             string sCurrRateInfo = Currencies.gsCurrRateInfo(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod, sCurrency);
             sCaption += " (" + Dictionary.gsTranslate(oClientInfo, "in") + " " + sCurrency;
-            if (bIsNotNullOrEmpty(sCurrRateInfo))
+            if (sCurrRateInfo.bIsNotNullOrEmpty())
                 sCaption += " - " + Dictionary.gsTranslate(oClientInfo, "Kurs") + ": " + sCurrRateInfo;
             sCaption += " )";
             return sCaption;
@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             bool bShowPercent;
 
             if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-                lDefStyle = (int)wfIRptInterface.PublicEnums.wfEnumFormatStyle.wsStrikeout;
+                lDefStyle = 0;
 
             bShowPercent = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
 
@@ -449,7 +449,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         private int mnQuantityStyle(ClientInfo oClientInfo)
         {
             if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == 0)
-                return (int)wfIRptInterface.PublicEnums.wfEnumFormatStyle.wsStrikeout;
+                return 0;
             else
                 return 0;
         }

@@ -47,7 +47,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             int nPermStyle = 0;
 
             if (!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-                nPermStyle = (int)wfIRptInterface.PublicEnums.wfEnumColumnStyle.ColumnNoDisplay;
+                nPermStyle = (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden;
 
             RptHeader = new wfIRptInterface.clsRptHeader();
             RptHeader.gAddItem("100", "Kundennummer", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "");
@@ -55,10 +55,10 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             RptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
             RptHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
             RptHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", nPermStyle);
-            RptHeader.gAddItem("50", "Land", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumColumnStyle.ColumnNoPrint);
-            RptHeader.gAddItem("50", "PLZ", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumColumnStyle.ColumnNoPrint);
-            RptHeader.gAddItem("100", "Ort", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumColumnStyle.ColumnNoPrint);
-            RptHeader.gAddItem("100", "Straße", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumColumnStyle.ColumnNoPrint);
+            RptHeader.gAddItem("50", "Land", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden);
+            RptHeader.gAddItem("50", "PLZ", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden);
+            RptHeader.gAddItem("100", "Ort", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden);
+            RptHeader.gAddItem("100", "Straße", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden);
             RptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 
             return RptHeader;

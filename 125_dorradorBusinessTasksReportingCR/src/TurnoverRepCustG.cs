@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             int nPermStyle = 0;
 
             if (!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-                nPermStyle = (int)wfIRptInterface.PublicEnums.wfEnumColumnStyle.ColumnNoDisplay;
+                nPermStyle = (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden;
 
             RptHeader = new wfIRptInterface.clsRptHeader();
             RptHeader.gAddItem("100", "Kundengruppe", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "");
@@ -190,7 +190,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         private int mnQuantityStyle(ClientInfo oClientInfo)
         {
             if (Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='" + "SingleQuantities" + "'", 0) == 0)
-                return (int)wfIRptInterface.PublicEnums.wfEnumColumnStyle.ColumnNoDisplay;
+                return (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden;
             else
                 return 0;
         }

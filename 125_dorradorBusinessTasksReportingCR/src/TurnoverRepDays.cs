@@ -49,7 +49,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         string wf.IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptGroupDescription)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // The group value is the SalesPeriod put into RptGroup by the body query.
                 int lReportPeriod = Convert.ToInt32(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));

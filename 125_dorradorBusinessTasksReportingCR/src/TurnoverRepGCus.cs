@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             Recordset rsRptBody;
             string sSQL;
 
-            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo));
+            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
             string sMult = msGetCurrencyMultiplier(oClientInfo, sParams);
 
             sSQL = "SELECT tdStatSalesDetail.CustomerID AS EntityCustomers, "
@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         int wfIRptInterface.IRptInterface.glGetRptPageCount(wfSysData.ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int lCount = DataMethods.glGetDBCount(oClientInfo, 
                 "tdStatSalesDetail LEFT JOIN tdCustomers ON "
                 + "  tdStatSalesDetail.CustomerID=tdCustomers.CustomerID " 

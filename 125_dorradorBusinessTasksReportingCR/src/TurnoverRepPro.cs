@@ -50,7 +50,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         {
             clsRptHeader oHeader;
             int nRevenueStyle = 0;
-            if (!(Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))) { nRevenueStyle = (int)PublicEnums.wfEnumHeaderItemStyle.WrongPermission; }
+            if (!(Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))) { nRevenueStyle = (int)PublicEnums.wfEnumStyles.wfStyleHidden; }
 
             oHeader = new clsRptHeader();
             oHeader.gAddItem("100", "Artikelnummer", PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);

@@ -49,7 +49,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         {
             clsRptHeader oHeader;
             int nRevenueStyle = 0;
-            if (!(Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))) { nRevenueStyle = (int)PublicEnums.wfEnumHeaderItemStyle.WrongPermission; }
+            if (!(Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))) { nRevenueStyle = (int)PublicEnums.wfEnumStyles.wfStyleHidden; }
 
             oHeader = new clsRptHeader();
             oHeader.gAddItem("100", "Artikelgruppe", PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
@@ -202,7 +202,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             int lSingleQuantities;
             lSingleQuantities = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0);
 
-            if (lSingleQuantities == 0) { return (int)PublicEnums.wfEnumHeaderItemStyle.WrongPermission; }
+            if (lSingleQuantities == 0) { return (int)PublicEnums.wfEnumStyles.wfStyleHidden; }
             else { return 0; }
         }
         #endregion

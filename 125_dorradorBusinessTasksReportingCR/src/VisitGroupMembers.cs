@@ -5,6 +5,7 @@ using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
+using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 {
@@ -46,7 +47,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 		Recordset IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
-			string sPageCount = Convert.ToString(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
+			string sPageCount = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 			string sFields = " A.AddressID AS EntityAddresses, A.AddressNumber, "
 							+ " A.Matchcode, A.Name1 + ' ' + ISNULL(A.Name2,'') AS Name, A.Street, "
 							+ " A.PostalCode, A.City, T.TourDesc, SD.SalesDistrictDesc, A.PhoneNr ";
@@ -100,7 +101,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			// division truncates toward zero.
 			if (lCount > 0)
 			{
-				lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+				lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				// Rounds up to whole pages, e.g. 101 rows at page size 50 give (100 / 50) + 1 = 3
 				// pages.
 				return (lCount - 1) / lPageSize + 1;

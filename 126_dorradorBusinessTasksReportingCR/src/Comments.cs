@@ -6,8 +6,8 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Permissions;
-using dorrador.Sys.Main.Environment;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
+using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
 {
@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
     /// <returns></returns>
     Recordset IRptInterface.grsGetRptBody(Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
     {
-      int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+      int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
       string sFields = "";
       string sClause = "";
       string sOrderColumns = "";
@@ -101,7 +101,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
       lRecordCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(), msGetClause(oClientInfo, sParams));
       if (lRecordCount > 0)
       {
-        lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+        lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
         // Rounds the page count up. For example, 25 records with a page size of 10 give (25 - 1) /
         // 10 + 1 = 3 pages. With no records it returns 0 instead of 1.
         return Convert.ToInt32((lRecordCount - 1) / lPageSize + 1);

@@ -7,9 +7,9 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Permissions;
-using dorrador.Sys.Main.Environment;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.FrontendSystem.Calendar;
+using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
 {
@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
     /// <returns></returns>
     public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
     {
-      if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoString1)
+      if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
       {
         bool bGroup = DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLText(sParams, "chkGroup", ""));
         int lCaseID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));
@@ -79,12 +79,12 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
       // already shown in the group caption from gsGetRptInfoString.
       if(!DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLText(sParams, "chkGroup", ""))) {
         rh.gAddItem("80", "Fallnummer", PublicEnums.wfEnumAligns.wfAlignLeft);
-        rh.gAddItem("150", "Fallbez.", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumRptHeaderFlags.wfRptHeaderItemShrinkable);
-        rh.gAddItem("150", "Adresse", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumRptHeaderFlags.wfRptHeaderItemShrinkable);
+        rh.gAddItem("150", "Fallbez.", PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
+        rh.gAddItem("150", "Adresse", PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
       }
 
       rh.gAddItem("30", "Status", PublicEnums.wfEnumAligns.wfAlignLeft);
-      rh.gAddItem("200", "Memo", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumRptHeaderFlags.wfRptHeaderItemShrinkable);
+      rh.gAddItem("200", "Memo", PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
 
       rh.gbTranslateDescriptions(oClientInfo);
 
@@ -100,7 +100,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
       int lPageSize;
       int lRecordCount;
 
-      lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+      lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
       lRecordCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(),
                                               msGetClause(oClientInfo, sParams));
@@ -178,7 +178,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
     public Recordset grsGetRptBody(Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
     {
 
-      int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+      int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
       bool bGroup = DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLText(sParams, "chkGroup", ""));
       int nOrder= DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboOrder", ""));
 

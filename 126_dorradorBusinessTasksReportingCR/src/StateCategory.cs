@@ -5,8 +5,8 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Permissions;
-using dorrador.Sys.Main.Environment;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
+using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
 {
@@ -117,7 +117,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
         sSql += "WHERE " + sClauseTable;
       sSql += " GROUP BY sc." + sCategoryField + " ORDER BY sumall DESC ";
 
-      lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+      lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
       rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(lPageSize), sSql);
       return rs;
     }
@@ -170,7 +170,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
 
       if (lRecordCount > 0)
       {
-        lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+        lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
         return (lRecordCount - 1) / lPageSize + 1;
       }
       else

@@ -31,7 +31,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
 
         string Reporting.wfIRptInterface.IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.WFW_RPTINFO_RPTGROUPDESC)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 int lSupplierID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
                 string sValue = Entities.gsGetEntityDesc(oClientInfo, "Suppliers", lSupplierID, 3);

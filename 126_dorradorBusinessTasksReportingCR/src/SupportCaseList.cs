@@ -81,7 +81,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             // touched.
             while (!oSupportCaseList.EOF)
             {
-                oSupportCaseList.Fields("SupportQuestion").Value = StringFunctions.gsEncodeStringHTML(oSupportCaseList.Fields("SupportQuestion").sValue);
+                oSupportCaseList.get_Fields("SupportQuestion").Value = StringFunctions.gsEncodeStringHTML(oSupportCaseList.get_Fields("SupportQuestion").sValue);
                 oSupportCaseList.MoveNext();
             }
             // Encoding leaves the cursor at EOF, so it is rewound before returning and the

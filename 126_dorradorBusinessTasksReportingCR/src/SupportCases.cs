@@ -103,46 +103,46 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             {
                 // Priorität in dt. übersetzen
                 rsData2["Priority"].Value = Dictionary.gsTranslate(oClientInfo, DataMethods.gsGetDBValue(
-                                            oClientInfo, "PriorityDesc", "tdSupportCasePriorities", "PriorityID=" + rsData2.Fields("hiddenCasePriority").lValue.ToString()));
+                                            oClientInfo, "PriorityDesc", "tdSupportCasePriorities", "PriorityID=" + rsData2.get_Fields("hiddenCasePriority").lValue.ToString()));
                 // Kategorien zusammenfügen
                 String sCategory="";
 
-                if (rsData2.Fields("hiddenCategory1").Value.IsDBNull() == false)
-                    sCategory += rsData2.Fields("hiddenCategory1").sValue;
+                if (rsData2.get_Fields("hiddenCategory1").Value.IsDBNull() == false)
+                    sCategory += rsData2.get_Fields("hiddenCategory1").sValue;
 
-                if (rsData2.Fields("hiddenCategory2").Value.IsDBNull() == false)
+                if (rsData2.get_Fields("hiddenCategory2").Value.IsDBNull() == false)
                 {
                     if (sCategory.bIsNotNullOrEmpty() == true)
                         sCategory += "<BR>";
 
-                    sCategory += rsData2.Fields("hiddenCategory2").sValue;
+                    sCategory += rsData2.get_Fields("hiddenCategory2").sValue;
                 }
-                if (rsData2.Fields("hiddenCategory3").Value.IsDBNull() == false)
+                if (rsData2.get_Fields("hiddenCategory3").Value.IsDBNull() == false)
                 {
                     if (sCategory.bIsNotNullOrEmpty() == true)
                         sCategory += "<BR>";
 
-                    sCategory += rsData2.Fields("hiddenCategory3").sValue;
+                    sCategory += rsData2.get_Fields("hiddenCategory3").sValue;
                 }
                 if (sCategory.bIsNotNullOrEmpty() == true)
-                    rsData2.Fields("Category").Value = sCategory;
+                    rsData2.get_Fields("Category").Value = sCategory;
 
                 // Frage und Antwort zusammenfügen
                 sCategory = "";
-                if (rsData2.Fields("SupportQuestion").Value.IsDBNull() == false)
-                    sCategory += rsData2.Fields("SupportQuestion").sValue;
+                if (rsData2.get_Fields("SupportQuestion").Value.IsDBNull() == false)
+                    sCategory += rsData2.get_Fields("SupportQuestion").sValue;
 
-                if (rsData2.Fields("SupportReply").Value.IsDBNull() == false)
+                if (rsData2.get_Fields("SupportReply").Value.IsDBNull() == false)
                 {
                     if (sCategory.bIsNotNullOrEmpty() == true)
                         sCategory += "<BR>";
 
-                    sCategory += rsData2.Fields("SupportReply").sValue;
+                    sCategory += rsData2.get_Fields("SupportReply").sValue;
                 }
                 if(sCategory.bIsNotNullOrEmpty() == true)
                 {
                     sCategory = StringFunctions.gsEncodeStringHTML(sCategory);
-                    rsData2.Fields("CaseText").Value = sCategory;
+                    rsData2.get_Fields("CaseText").Value = sCategory;
                 }
 
                 

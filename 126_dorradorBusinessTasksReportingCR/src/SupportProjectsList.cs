@@ -4,6 +4,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Xml;
+using dorrador.Sys.Tools;
 
 namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
 {

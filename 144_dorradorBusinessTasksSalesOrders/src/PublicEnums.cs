@@ -1,6 +1,6 @@
 namespace dorrador.BusinessTasks.Sales.Orders
 {
-    public class PublicEnums
+    public class PublicEnums : dorrador.Sys.Data.PublicEnums
     {
         /// <summary>
         /// These numbers are stored in the ActionType column of the history table, so existing

@@ -62,7 +62,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			// Compares the net value (gross minus tax), converted from the order's currency at its
 			// booking date and rate, so level thresholds are in one currency. Example: gross 1190
 			// and tax 190 give 1000 before conversion.
-			cOrderSum = Currencies.gcCurrConvert(oClientInfo, oOrder.oMember.get_cProp("OrderSumGross", decimal.Zero) - oOrder.oMember.get_cProp("TaxSum", decimal.Zero), oOrder.oMember.get_dtProp("BookingDate", DateTime.MinValue), oOrder.oMember.get_sProp("CurrUnit", ""), oOrder.oMember.get_dProp("CurrRate", 0.0), "", 0.0, true);
+			cOrderSum = Currencies.gcCurrConvert(oClientInfo, oOrder.oMember["OrderSumGross", decimal.Zero] - oOrder.oMember["TaxSum", decimal.Zero], oOrder.oMember.get_dtProp("BookingDate", DateTime.MinValue), oOrder.oMember.get_sProp("CurrUnit", ""), oOrder.oMember.get_dProp("CurrRate", 0.0), "", 0.0, true);
 
 			// With no level approved yet the limit is -1, so every active level of the scheme,
 			// including one with OrderValue 0, can be the first one.

@@ -20,15 +20,15 @@ namespace dorrador.BusinessTasks.Sales.Orders
         int lProductState = 0;
 
         DynamicObject oArgs = new DynamicObject();
-        oArgs["Order"] = oSalesOrder;
-        oArgs["Pos"] = oPos;
-        oArgs["ProductID"] = lProductID;
+        oArgs.set_Prop("Order", oSalesOrder);
+        oArgs.set_Prop("Pos", oPos);
+        oArgs.set_Prop("ProductID", lProductID);
         SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "CheckProductStateOffer", "", oArgs);
 
-        if (oArgs.bProp("Checked", false))
+        if (oArgs.get_bProp("Checked", false))
         {
-            oSalesOrder.oMember["Message"] = oSalesOrder.oMember.sProp("Message", "") + oArgs.sProp("Message", "");
-            return oArgs.bProp("Result", false);
+            oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + oArgs.get_sProp("Message", ""));
+            return oArgs.get_bProp("Result", false);
         }
 
         if (lProductID != 0)
@@ -53,9 +53,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
 
                 string sNotProcesed = Dictionary.gsTranslate(oClientInfo, "Die Position $1 kann nicht verarbeitet werden.");
-                sNotProcesed = StringFunctions.Replace(sNotProcesed, "$1", oPos.oMember.sProp("PosNumber", ""), true) + StringFunctions.vbCrLf() + Entities.gsGetEntityDesc(oClientInfo, "Products", lProductID);
+                sNotProcesed = StringFunctions.Replace(sNotProcesed, "$1", oPos.oMember.get_sProp("PosNumber", ""), true) + StringFunctions.vbCrLf() + Entities.gsGetEntityDesc(oClientInfo, "Products", lProductID);
 
-                oSalesOrder.oMember["Message"] = oSalesOrder.oMember.sProp("Message", "") + sNotProcesed + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, sMessage) + StringFunctions.vbCrLf();
+                oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + sNotProcesed + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, sMessage) + StringFunctions.vbCrLf());
                 return false;
             }
         }
@@ -64,7 +64,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         // first locked one stops the check.
         foreach (SalesOrderPosComb oPosComb in colComb)
         {
-            if (!mbCheckProductStateOffer(oClientInfo, oSalesOrder, oPos, oPosComb.oMember.lProp("ProductID", 0), oPosComb.Combinations)) return false;
+            if (!mbCheckProductStateOffer(oClientInfo, oSalesOrder, oPos, oPosComb.oMember.get_lProp("ProductID", 0), oPosComb.Combinations)) return false;
         }
         return true;
     }
@@ -74,15 +74,15 @@ namespace dorrador.BusinessTasks.Sales.Orders
         int lProductState = 0;
 
         DynamicObject oArgs = new DynamicObject();
-        oArgs["Order"] = oSalesOrder;
-        oArgs["Pos"] = oPos;
-        oArgs["ProductID"] = lProductID;
+        oArgs.set_Prop("Order", oSalesOrder);
+        oArgs.set_Prop("Pos", oPos);
+        oArgs.set_Prop("ProductID", lProductID);
         SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "CheckProductStateOrder", "", oArgs);
 
-        if (oArgs.bProp("Checked", false))
+        if (oArgs.get_bProp("Checked", false))
         {
-            oSalesOrder.oMember["Message"] = oSalesOrder.oMember.sProp("Message", "") + oArgs.sProp("Message", "");
-            return oArgs.bProp("Result", false);
+            oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + oArgs.get_sProp("Message", ""));
+            return oArgs.get_bProp("Result", false);
         }
 
         if (lProductID != 0)
@@ -102,16 +102,16 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
 
                 string sNotProcesed = Dictionary.gsTranslate(oClientInfo, "Die Position $1 kann nicht verarbeitet werden.");
-                sNotProcesed = StringFunctions.Replace(sNotProcesed, "$1", oPos.oMember.sProp("PosNumber", ""), true) + StringFunctions.vbCrLf() + Entities.gsGetEntityDesc(oClientInfo, "Products", lProductID);
+                sNotProcesed = StringFunctions.Replace(sNotProcesed, "$1", oPos.oMember.get_sProp("PosNumber", ""), true) + StringFunctions.vbCrLf() + Entities.gsGetEntityDesc(oClientInfo, "Products", lProductID);
 
-                oSalesOrder.oMember["Message"] = oSalesOrder.oMember.sProp("Message", "") + sNotProcesed + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, sMessage) + StringFunctions.vbCrLf();
+                oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + sNotProcesed + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, sMessage) + StringFunctions.vbCrLf());
                 return false;
             }
         }
 
         foreach (SalesOrderPosComb oPosComb in colComb)
         {
-            if (!mbCheckProductStateOrder(oClientInfo, oSalesOrder, oPos, oPosComb.oMember.lProp("ProductID", 0), oPosComb.Combinations)) return false;
+            if (!mbCheckProductStateOrder(oClientInfo, oSalesOrder, oPos, oPosComb.oMember.get_lProp("ProductID", 0), oPosComb.Combinations)) return false;
         }
         return true;
     }
@@ -121,15 +121,15 @@ namespace dorrador.BusinessTasks.Sales.Orders
         int lProductState = 0;
 
         DynamicObject oArgs = new DynamicObject();
-        oArgs["Order"] = oSalesOrder;
-        oArgs["Pos"] = oPos;
-        oArgs["ProductID"] = lProductID;
+        oArgs.set_Prop("Order", oSalesOrder);
+        oArgs.set_Prop("Pos", oPos);
+        oArgs.set_Prop("ProductID", lProductID);
         SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "CheckProductStateDelivery", "", oArgs);
 
-        if (oArgs.bProp("Checked", false))
+        if (oArgs.get_bProp("Checked", false))
         {
-            oSalesOrder.oMember["Message"] = oSalesOrder.oMember.sProp("Message", "") + oArgs.sProp("Message", "");
-            return oArgs.bProp("Result", false);
+            oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + oArgs.get_sProp("Message", ""));
+            return oArgs.get_bProp("Result", false);
         }
 
         if (lProductID != 0)
@@ -149,16 +149,16 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
 
                 string sNotProcesed = Dictionary.gsTranslate(oClientInfo, "Die Position $1 kann nicht verarbeitet werden.");
-                sNotProcesed = StringFunctions.Replace(sNotProcesed, "$1", oPos.oMember.sProp("PosNumber", ""), true) + StringFunctions.vbCrLf() + Entities.gsGetEntityDesc(oClientInfo, "Products", lProductID);
+                sNotProcesed = StringFunctions.Replace(sNotProcesed, "$1", oPos.oMember.get_sProp("PosNumber", ""), true) + StringFunctions.vbCrLf() + Entities.gsGetEntityDesc(oClientInfo, "Products", lProductID);
 
-                oSalesOrder.oMember["Message"] = oSalesOrder.oMember.sProp("Message", "") + sNotProcesed + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, sMessage) + StringFunctions.vbCrLf();
+                oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + sNotProcesed + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, sMessage) + StringFunctions.vbCrLf());
                 return false;
             }
         }
 
         foreach (SalesOrderPosComb oPosComb in colComb)
         {
-            if (!mbCheckProductStateDelivery(oClientInfo, oSalesOrder, oPos, oPosComb.oMember.lProp("ProductID", 0), oPosComb.Combinations)) return false;
+            if (!mbCheckProductStateDelivery(oClientInfo, oSalesOrder, oPos, oPosComb.oMember.get_lProp("ProductID", 0), oPosComb.Combinations)) return false;
         }
         return true;
     }
@@ -170,8 +170,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
 		/// </summary>
 		private static bool mbCheckOrderTypeDivision(ClientInfo oClientInfo, SalesOrder oSalesOrder)
 		{
-			string sFilter = ("DivisionNr=" + oSalesOrder.oMember.lProp("DivisionNr", 0).ToString() +
-			                  " AND OrderType=" + oSalesOrder.oMember.lProp("OrderType", 0).ToString());
+			string sFilter = ("DivisionNr=" + oSalesOrder.oMember.get_lProp("DivisionNr", 0).ToString() +
+			                  " AND OrderType=" + oSalesOrder.oMember.get_lProp("OrderType", 0).ToString());
 			FastRecordset frsResult = DataMethods.gfrsGetFastRecordset(oClientInfo, "IsForbidden,TargetDivision", "tdSalesOrderTypeDivisions", sFilter, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (frsResult.EOF) return true;
@@ -179,13 +179,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			if (!frsResult[0].bValue)
 			{
 				if (frsResult[1].lValue == 0) return true;
-				if (oSalesOrder.oMember.lProp("OrderState", 0) == 0) oSalesOrder.oMember["DivisionNr"] = frsResult[1].lValue;
+				if (oSalesOrder.oMember.get_lProp("OrderState", 0) == 0) oSalesOrder.oMember["DivisionNr"] = frsResult[1].lValue;
 				return true;
 			}
 
 			if (frsResult[1].lValue == 0) return false;
-			if (oSalesOrder.oMember.lProp("OrderState", 0) != 0) return false;
-			oSalesOrder.oMember["DivisionNr"] = frsResult[1].lValue;
+			if (oSalesOrder.oMember.get_lProp("OrderState", 0) != 0) return false;
+			oSalesOrder.oMember.set_Prop("DivisionNr", frsResult[1].lValue);
 			return true;
 		}
 
@@ -201,17 +201,17 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			{
 				if (bStock)
 				{
-					if (oNextComb.oMember.lProp("HasVariants", 0) != 0)
+					if (oNextComb.oMember.get_lProp("HasVariants", 0) != 0)
 					{
 						Decimal cTotalQuantity = 0;
 						foreach (SalesOrderPosCombVar oVariant in oNextComb.Variants)
-							cTotalQuantity += oVariant.oMember.cProp("BaseQuantity", 0);
+							cTotalQuantity += oVariant.oMember.get_cProp("BaseQuantity", 0);
 
-						if (cTotalQuantity != oNextComb.oMember.cProp("BaseQuantityS", 0))
-							sPosVar = sPosVar + oPos.oMember.sProp("PosNumber", "") + " - " + oNextComb.oMember.sProp("ProductNumber", "") + StringFunctions.vbCrLf();
+						if (cTotalQuantity != oNextComb.oMember.get_cProp("BaseQuantityS", 0))
+							sPosVar = sPosVar + oPos.oMember.get_sProp("PosNumber", "") + " - " + oNextComb.oMember.get_sProp("ProductNumber", "") + StringFunctions.vbCrLf();
 					}
 
-					if (oNextComb.oMember.lProp("HasSerialNumbers", 0) != 0)
+					if (oNextComb.oMember.get_lProp("HasSerialNumbers", 0) != 0)
 					{
 						Decimal cTotalQuantity = 0;
 						// Serial numbers are counted per variant across all variants, and each one
@@ -219,25 +219,25 @@ namespace dorrador.BusinessTasks.Sales.Orders
 						foreach (SalesOrderPosCombVar oVariant in oNextComb.Variants)
 							cTotalQuantity += oVariant.SerialNumbers.Count();
 
-						if (cTotalQuantity != oNextComb.oMember.cProp("BaseQuantityS", 0))
-							sPosSer = sPosSer + oPos.oMember.sProp("PosNumber", "") + " - " + oNextComb.oMember.sProp("ProductNumber", "") + StringFunctions.vbCrLf();
+						if (cTotalQuantity != oNextComb.oMember.get_cProp("BaseQuantityS", 0))
+							sPosSer = sPosSer + oPos.oMember.get_sProp("PosNumber", "") + " - " + oNextComb.oMember.get_sProp("ProductNumber", "") + StringFunctions.vbCrLf();
 					}
 
 				}
 				else
 				{
-					if (oNextComb.oMember.lProp("HasMainVariants", 0) != 0)
+					if (oNextComb.oMember.get_lProp("HasMainVariants", 0) != 0)
 					{
 						Decimal cTotalQuantity = 0;
 						foreach (SalesOrderPosCombVar oVariant in oNextComb.Variants)
-							cTotalQuantity += oVariant.oMember.cProp("BaseQuantity", 0);
+							cTotalQuantity += oVariant.oMember.get_cProp("BaseQuantity", 0);
 
-						if (cTotalQuantity != oNextComb.oMember.cProp("BaseQuantityS", 0))
-							sPosVar = sPosVar + oPos.oMember.sProp("PosNumber", "") + " - " + oNextComb.oMember.sProp("ProductNumber", "") + StringFunctions.vbCrLf();
+						if (cTotalQuantity != oNextComb.oMember.get_cProp("BaseQuantityS", 0))
+							sPosVar = sPosVar + oPos.oMember.get_sProp("PosNumber", "") + " - " + oNextComb.oMember.get_sProp("ProductNumber", "") + StringFunctions.vbCrLf();
 					}
 				}
 
-				if (oNextComb.oMember.lProp("CombinationsMark", 0) == 1)
+				if (oNextComb.oMember.get_lProp("CombinationsMark", 0) == 1)
 					mValidateOrderCombinationVariants(oPos, oNextComb.Combinations, bStock, ref sPosVar, ref sPosSer);
 			}
 
@@ -248,18 +248,18 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 			try
 			{
-				int lOrderID = oSalesOrder.oMember.lProp("OrderID", 0);
-				int lOrderPosID = oSalesPos.oMember.lProp("OrderPosID", 0);
+				int lOrderID = oSalesOrder.oMember.get_lProp("OrderID", 0);
+				int lOrderPosID = oSalesPos.oMember.get_lProp("OrderPosID", 0);
 
 				bool bInsert = !DataMethods.gbDBExists(oClientInfo, "OrderPosID", "tdSalesOrderPos", ("OrderPosID=" + lOrderPosID.ToString()), PublicEnums.wfEnumDataSources.wfDataSourceData);
 				// A position that was never stored and is already marked deleted needs no database
 				// work. Returning here also leaves it in oSalesOrder.Positions.
-				if (bInsert && oSalesPos.oMember.lProp("PosDeleted", 0) != 0)  
+				if (bInsert && oSalesPos.oMember.get_lProp("PosDeleted", 0) != 0)  
 				{
 					return true;
 				}
 
-				bool bDoCombinations = oSalesPos.oMember.lProp("CombinationsMark", 0) == 1;
+				bool bDoCombinations = oSalesPos.oMember.get_lProp("CombinationsMark", 0) == 1;
 				// Combination IDs are assigned before the final-save steps and before the position
 				// row is written, which both rely on them.
 				if (bDoCombinations) mbSetPosCombinationIDs(oClientInfo, oSalesOrder, lOrderPosID, oSalesPos.Combinations, 0);
@@ -275,7 +275,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 					// so it must be set after mbSavePositionState has used the old value to
 					// compute the change. Moving this line earlier would make the next change
 					// zero.
-					oSalesPos.oMember["MainPosQuantity"] = oSalesPos.oMember.cProp("BaseQuantity", 0);
+					oSalesPos.oMember.set_Prop("MainPosQuantity", oSalesPos.oMember.get_cProp("BaseQuantity", 0));
 					if (bDoCombinations) mbSetPosCombinationMainQuantity(oClientInfo, oSalesOrder, oSalesPos.Combinations);
 				}
 
@@ -284,12 +284,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				// never been booked into the counters (MainPosQuantity 0). Otherwise it is kept
 				// and written normally, so its booked quantity stays until a final save reverses
 				// it.
-				if (oSalesPos.oMember.lProp("PosDeleted", 0) != 0 && (bFinal || oSalesPos.oMember.cProp("MainPosQuantity", 0) == 0))
+				if (oSalesPos.oMember.get_lProp("PosDeleted", 0) != 0 && (bFinal || oSalesPos.oMember.get_cProp("MainPosQuantity", 0) == 0))
 				{
-					if (oType.lStateOutput == 1 && oSalesPos.oMember.lProp("ReservationPosID", 0) != 0)
+					if (oType.lStateOutput == 1 && oSalesPos.oMember.get_lProp("ReservationPosID", 0) != 0)
 					{
 						dorrador.BusinessTasks.Stock.StockReservation.ReservationPosition oReserv = new Stock.StockReservation.ReservationPosition();
-						if (oReserv.bLoad(oClientInfo, oSalesPos.oMember.lProp("ReservationPosID", 0))) oReserv.bDelete(oClientInfo);
+						if (oReserv.bLoad(oClientInfo, oSalesPos.oMember.get_lProp("ReservationPosID", 0))) oReserv.bDelete(oClientInfo);
 					}
 
 					// Child rows are deleted before the tdSalesOrderPos row itself. Blanket order
@@ -309,11 +309,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
 					}
 					// PosIndex is used as the key for bRemove, so the remaining positions are
 					// renumbered 0..n-1 to keep that key valid for later removals.
-					oSalesOrder.Positions.bRemove(oSalesPos.oMember.lProp("PosIndex", 0));
+					oSalesOrder.Positions.bRemove(oSalesPos.oMember.get_lProp("PosIndex", 0));
 					int lIndex = 0;
 					foreach (SalesOrderPos oPos in oSalesOrder.Positions)
 					{
-						oPos.oMember["PosIndex"] = lIndex;
+						oPos.oMember.set_Prop("PosIndex", lIndex);
 						lIndex++;
 					}
 					return true;
@@ -322,13 +322,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				if (bInsert)
 				{
 					sSql = "DivisionNr,OrderID";
-					string sSqlValues = oSalesOrder.oMember.lProp("DivisionNr", 0).ToString() + "," + lOrderID.ToString();
+					string sSqlValues = oSalesOrder.oMember.get_lProp("DivisionNr", 0).ToString() + "," + lOrderID.ToString();
 
 					// The filter 1=2 returns no rows. It only loads the column layout, so
 					// PosNumber can be cut to its column size and the insert can be built from
 					// matching members.
 					Recordset rstPos = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdSalesOrderPos", "1=2", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-					oSalesPos.oMember["PosNumber"] = StringFunctions.Left(oSalesPos.oMember.sProp("PosNumber", ""), rstPos["PosNumber"].Size);
+					oSalesPos.oMember.set_Prop("PosNumber", StringFunctions.Left(oSalesPos.oMember.get_sProp("PosNumber", ""), rstPos["PosNumber"].Size));
 					DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oSalesPos.oMember, rstPos, "DivisionNr,OrderID", ref sSql, ref sSqlValues);
 					rstPos.Close();
 
@@ -341,7 +341,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 					string sSqlValues = "";
 
 					Recordset rstPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-					oSalesPos.oMember["PosNumber"] = StringFunctions.Left(oSalesPos.oMember.sProp("PosNumber", ""), rstPos["PosNumber"].Size);
+					oSalesPos.oMember.set_Prop("PosNumber", StringFunctions.Left(oSalesPos.oMember.get_sProp("PosNumber", ""), rstPos["PosNumber"].Size));
 					// DivisionNr and OrderID are passed to the update builder as in the insert. An
 					// empty result means nothing to write, so no UPDATE is sent.
 					DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oSalesPos.oMember, rstPos, "DivisionNr,OrderID", ref sSqlValues);
@@ -354,7 +354,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 				if (bDoCombinations) mbSavePosCombinations(oClientInfo, oSalesOrder, oSalesPos, 0, oSalesPos.Combinations);
 
-				if (oSalesPos.oMember.lProp("HasVariants", 0) != 0 || oSalesPos.oMember.lProp("HasSerialNumbers", 0) != 0)
+				if (oSalesPos.oMember.get_lProp("HasVariants", 0) != 0 || oSalesPos.oMember.get_lProp("HasSerialNumbers", 0) != 0)
 					mbSavePosVariants(oClientInfo, oSalesOrder, oSalesPos);
 
 				mbSavePosCommissions(oClientInfo, oSalesOrder, oSalesPos);
@@ -384,10 +384,10 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			{
 				// Only article and project positions take part in the main position state
 				// tracking. All other types count as done.
-				if (oSalesPos.oMember.lProp("PosType", 0) != (int)PosType.Artikel && oSalesPos.oMember.lProp("PosType", 0) != (int)PosType.Projekt) { return true; }
+				if (oSalesPos.oMember.get_lProp("PosType", 0) != (int)PosType.Artikel && oSalesPos.oMember.get_lProp("PosType", 0) != (int)PosType.Projekt) { return true; }
 
-				bool bDeleted = (oSalesPos.oMember.bProp("PosDeleted", false));
-				lMainPosID = oSalesPos.oMember.lProp("MainPosID", 0);
+				bool bDeleted = (oSalesPos.oMember.get_bProp("PosDeleted", false));
+				lMainPosID = oSalesPos.oMember.get_lProp("MainPosID", 0);
 
 				// With lStateOutput 0 the order type books no quantities. Only the completion
 				// flags of an existing main position are updated.
@@ -395,7 +395,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				{
 					if (lMainPosID != 0 && !bDeleted)
 					{
-						if (oSalesPos.oMember.bProp("PosCompleted", false) || oSalesOrder.oMember.bProp("OrderCompleted", false))
+						if (oSalesPos.oMember.get_bProp("PosCompleted", false) || oSalesOrder.oMember.get_bProp("OrderCompleted", false))
 						{
 							sSql = "UPDATE tdSalesOrderMainPos SET " + 
 						 				" Completed1 = -1 , " +
@@ -403,7 +403,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 						 				" WHERE MainPositionID= " + lMainPosID.ToString();
 							DataMethods2.glDBExecute(oClientInfo, sSql);
 						}
-						else if (oSalesPos.oMember.bProp("PosCompleted1", false) || oSalesOrder.oMember.bProp("OrderCompleted1", false))
+						else if (oSalesPos.oMember.get_bProp("PosCompleted1", false) || oSalesOrder.oMember.get_bProp("OrderCompleted1", false))
 						{
 							sSql = "UPDATE tdSalesOrderMainPos SET " + 
 						 				" Completed1 = -1 " +
@@ -426,9 +426,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
 						// MainPosQuantity. A live one books only the change since the last final
 						// save. Example: BaseQuantity 8, MainPosQuantity 5 gives +3.
 						if (bDeleted)
-							colStates[i] = System.Math.Sign(oType.lStateOutput) * -oSalesPos.oMember.cProp("MainPosQuantity", 0);
+							colStates[i] = System.Math.Sign(oType.lStateOutput) * -oSalesPos.oMember.get_cProp("MainPosQuantity", 0);
 						else
-							colStates[i] = System.Math.Sign(oType.lStateOutput) * (oSalesPos.oMember.cProp("BaseQuantity", 0) - oSalesPos.oMember.cProp("MainPosQuantity", 0));
+							colStates[i] = System.Math.Sign(oType.lStateOutput) * (oSalesPos.oMember.get_cProp("BaseQuantity", 0) - oSalesPos.oMember.get_cProp("MainPosQuantity", 0));
 					}
 				}
 
@@ -438,7 +438,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				if (lMainPosID == 0)
 				{
 					lMainPosID = RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderMainPos");
-					oSalesPos.oMember["MainPosID"] = lMainPosID;
+					oSalesPos.oMember.set_Prop("MainPosID", lMainPosID);
 					for (int i = 0; i <= 9; i++)
 					{
 						if (colStates[i] != 0)
@@ -452,7 +452,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 								           "VALUES(" + 
 								           lMainPosID.ToString() + "," +
 								           oSalesOrder.lOrderID.ToString() + "," +
-								           oSalesPos.oMember.lProp("ProductID", 0).ToString() + sSql + ")";
+								           oSalesPos.oMember.get_lProp("ProductID", 0).ToString() + sSql + ")";
 				}
 				else
 				{
@@ -474,7 +474,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				if (sInsert.bIsNotNullOrEmpty()) bResult = (DataMethods2.glDBExecute(oClientInfo, sInsert)) != 0;
 				else bResult = true;
 
-				if (!bDeleted && (oSalesPos.oMember.bProp("PosCompleted", false) || oSalesOrder.oMember.bProp("OrderCompleted", false)))
+				if (!bDeleted && (oSalesPos.oMember.get_bProp("PosCompleted", false) || oSalesOrder.oMember.get_bProp("OrderCompleted", false)))
 				{
 					sSql = "UPDATE tdSalesOrderMainPos SET " + 
 								" Completed1 = -1 , " +
@@ -515,7 +515,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 							DataMethods2.glDBExecute(oClientInfo, sSql);
 					}
 
-					if (!bDeleted && (oSalesPos.oMember.bProp("PosCompleted1", false) || oSalesOrder.oMember.bProp("OrderCompleted1", false)))
+					if (!bDeleted && (oSalesPos.oMember.get_bProp("PosCompleted1", false) || oSalesOrder.oMember.get_bProp("OrderCompleted1", false)))
 					{
 						sSql = "UPDATE tdSalesOrderMainPos SET " + 
 									" Completed1 = -1 " +
@@ -524,7 +524,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 					}
 				}
 
-				if (oSalesPos.oMember.bProp("IsSupplierDelivery", false))
+				if (oSalesPos.oMember.get_bProp("IsSupplierDelivery", false))
 				{
 					sSql = "UPDATE tdSalesOrderMainPos SET " + 
 							" IsSupplierDelivery = -1 " +

@@ -38,7 +38,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             bool bOldPosRemoved = false;
             wfEnumStockProcessModes eStockProcessMode;
 
-            if (oSalesOrder.oMember.GetbPropCache("mbSaveOnWarning", false))
+            if (oSalesOrder.oMember.get_bProp("mbSaveOnWarning", false))
                 eStockProcessMode = wfEnumStockProcessModes.SaveOnWarning;
             else
                 eStockProcessMode = wfEnumStockProcessModes.NoWarningCheck;
@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // their bookings and those after it are not touched.
                 foreach (SalesOrderPosComb oPosComb in colComb)
                 {
-                    if (oPosComb.oMember.GetlPropCache("CombinationsMark", 0) == 1)
+                    if (oPosComb.oMember.get_lProp("CombinationsMark", 0) == 1)
                     {
                         // A nested combination that succeeds skips the stock steps for its own
                         // parent component. Only its children are booked.
@@ -72,84 +72,84 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                     // Non-stock product types produce no movement, yet they still count as a saved
                     // component.
-                    if (DataMethods.glGetDBValue(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + oPosComb.oMember.GetlProp("ProductType", 0).ToString()) == 0)
+                    if (DataMethods.glGetDBValue(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + oPosComb.oMember.get_lProp("ProductType", 0).ToString()) == 0)
                     {
                         bSessionPosWasSaved = true;
                         continue;
                     }
                     // A component with zero new quantity and zero previous quantity has nothing to
                     // book or reverse.
-                    if (oPosComb.oMember.GetcProp("BaseQuantityS", decimal.Zero) == decimal.Zero
-                         && oPosComb.oMember.GetcProp("MainPosQuantity", decimal.Zero) == decimal.Zero)
+                    if (oPosComb.oMember.get_cProp("BaseQuantityS", decimal.Zero) == decimal.Zero
+                         && oPosComb.oMember.get_cProp("MainPosQuantity", decimal.Zero) == decimal.Zero)
                     {
                         continue;
                     }
                     // For a deleted sales position, only components that already hold a stock
                     // movement need work. Components never booked are skipped.
-                    if (oSalesPos.oMember.GetlPropCache("PosDeleted", 0) != 0)
+                    if (oSalesPos.oMember.get_lProp("PosDeleted", 0) != 0)
                     {
-                        if (oPosComb.oMember.GetlProp("StockPosID", 0) == 0)
+                        if (oPosComb.oMember.get_lProp("StockPosID", 0) == 0)
                         {
                             continue;
                         }
                     }
                     if (Editions.gbCheckDBEditions(oClientInfo, "WWS,KFM"))
                     {
-                        if (oPosComb.oMember.GetlProp("StockPosID", 0) != 0)
+                        if (oPosComb.oMember.get_lProp("StockPosID", 0) != 0)
                         {
                             // Drops a StockPosID whose movement row no longer exists, so it is
                             // treated as a new booking instead of an update of a missing row.
-                            if (DataMethods.gbDBExists(oClientInfo, "PosID", "tdStockSessionPos", "PosID=" + oPosComb.oMember.GetlProp("StockPosID", 0).ToString()) == false)
-                                oPosComb.oMember.SetProp("StockPosID", 0);
+                            if (DataMethods.gbDBExists(oClientInfo, "PosID", "tdStockSessionPos", "PosID=" + oPosComb.oMember.get_lProp("StockPosID", 0).ToString()) == false)
+                                oPosComb.oMember.set_Prop("StockPosID", 0);
                         }
                         oStockPos = new StockSessionPos();
 
-                        oStockPos.oProperties.SetProp("PosID", oPosComb.oMember.GetlProp("StockPosID", 0));
-                        oStockPos.oProperties.SetProp("SessionID", oSalesOrder.oMember.GetlPropCache("StockSessionID", 0));
+                        oStockPos.oProperties.set_Prop("PosID", oPosComb.oMember.get_lProp("StockPosID", 0));
+                        oStockPos.oProperties.set_Prop("SessionID", oSalesOrder.oMember.get_lProp("StockSessionID", 0));
                         if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UseSessionDivision", 0))
-                            oStockPos.oProperties.SetProp("DivisionNr", oClientInfo.oClientProperties.lDivisionNr);
+                            oStockPos.oProperties.set_Prop("DivisionNr", oClientInfo.oClientProperties.lDivisionNr);
                         else
-                            oStockPos.oProperties.SetProp("DivisionNr", oSalesOrder.oMember.GetlPropCache("DivisionNr", 0));
+                            oStockPos.oProperties.set_Prop("DivisionNr", oSalesOrder.oMember.get_lProp("DivisionNr", 0));
 
-                        oStockPos.oProperties.SetProp("ProductID", oPosComb.oMember.GetlProp("ProductID", 0));
-                        oStockPos.oProperties.SetProp("Quantity", oPosComb.oMember.GetcProp("BaseQuantityS", decimal.Zero));
+                        oStockPos.oProperties.set_Prop("ProductID", oPosComb.oMember.get_lProp("ProductID", 0));
+                        oStockPos.oProperties.set_Prop("Quantity", oPosComb.oMember.get_cProp("BaseQuantityS", decimal.Zero));
                         // Converts the base quantity into the stock unit, for example 12 /
                         // UnitConversion 6 = 2. The result is rounded to 4 decimals on the next
                         // line. With a zero factor the base quantity is used unchanged.
-                        if (oPosComb.oMember.GetcProp("UnitConversion", decimal.Zero) != decimal.Zero)
-                            oStockPos.oProperties.SetProp("Quantity", oStockPos.oProperties.GetcProp("Quantity", decimal.Zero) / oPosComb.oMember.GetcProp("UnitConversion", decimal.Zero));
-                        oStockPos.oProperties.SetProp("Quantity", DataTypeFunctions.gcRound(oStockPos.oProperties.GetcProp("Quantity", decimal.Zero), 4));
-                        oStockPos.oProperties.SetProp("Unit", oPosComb.oMember.GetsProp("Unit", ""));
-                        oStockPos.oProperties.SetProp("EditDate", oClientInfo.oClientProperties.dtBookingDate);
-                        oStockPos.oProperties.SetProp("MovementDate", oSalesOrder.oMember.GetdtProp("BookingDate", new DateTime(0)));
-                        oStockPos.oProperties.SetProp("ReferenceInfo", oSalesOrder.lOrderID);
-                        oStockPos.oProperties.SetProp("ReferenceEntity", "SalesOrders");
-                        oStockPos.oProperties.SetProp("PosState", 0);
-                        oStockPos.oProperties.SetProp("ReservationPosID", oPosComb.oMember.GetlProp("ReservationPosID", 0));
-                        oStockPos.oProperties.SetProp("SourceWarehouseID", oPosComb.oMember.GetlPropCache("WarehouseID", 0));
-                        oStockPos.oProperties.SetProp("TargetWarehouseID", oPosComb.oMember.GetlPropCache("WarehouseID", 0));
+                        if (oPosComb.oMember.get_cProp("UnitConversion", decimal.Zero) != decimal.Zero)
+                            oStockPos.oProperties.set_Prop("Quantity", oStockPos.oProperties.get_cProp("Quantity", decimal.Zero) / oPosComb.oMember.get_cProp("UnitConversion", decimal.Zero));
+                        oStockPos.oProperties.set_Prop("Quantity", DataTypeFunctions.gcRound(oStockPos.oProperties.get_cProp("Quantity", decimal.Zero), 4));
+                        oStockPos.oProperties.set_Prop("Unit", oPosComb.oMember.get_sProp("Unit", ""));
+                        oStockPos.oProperties.set_Prop("EditDate", oClientInfo.oClientProperties.dtBookingDate);
+                        oStockPos.oProperties.set_Prop("MovementDate", oSalesOrder.oMember.get_dtProp("BookingDate", new DateTime(0)));
+                        oStockPos.oProperties.set_Prop("ReferenceInfo", oSalesOrder.lOrderID);
+                        oStockPos.oProperties.set_Prop("ReferenceEntity", "SalesOrders");
+                        oStockPos.oProperties.set_Prop("PosState", 0);
+                        oStockPos.oProperties.set_Prop("ReservationPosID", oPosComb.oMember.get_lProp("ReservationPosID", 0));
+                        oStockPos.oProperties.set_Prop("SourceWarehouseID", oPosComb.oMember.get_lProp("WarehouseID", 0));
+                        oStockPos.oProperties.set_Prop("TargetWarehouseID", oPosComb.oMember.get_lProp("WarehouseID", 0));
                         // Consignment orders book against the consignment warehouse unless the
                         // type is a transfer type (|lWarehouseStock| = 2). Only without
                         // consignment does the option to use the sales position's warehouse apply.
-                        if (oSalesOrder.oMember.GetlPropCache("ConsignmentWarehouse", 0) != 0
+                        if (oSalesOrder.oMember.get_lProp("ConsignmentWarehouse", 0) != 0
                              && DataTypeFunctions.Abs(oType.lWarehouseStock) != 2)
                         {
-                            oStockPos.oProperties.SetProp("SourceWarehouseID", oSalesOrder.oMember.GetlPropCache("ConsignmentWarehouse", 0));
-                            oStockPos.oProperties.SetProp("TargetWarehouseID", oSalesOrder.oMember.GetlPropCache("ConsignmentWarehouse", 0));
+                            oStockPos.oProperties.set_Prop("SourceWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse", 0));
+                            oStockPos.oProperties.set_Prop("TargetWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse", 0));
                         }
                         else if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UsePosWarehouseOnComb", 0))
                         {
-                            oStockPos.oProperties.SetProp("SourceWarehouseID", oSalesPos.oMember.GetlPropCache("WarehouseID", 0));
-                            oStockPos.oProperties.SetProp("TargetWarehouseID", oSalesPos.oMember.GetlPropCache("WarehouseID", 0));
+                            oStockPos.oProperties.set_Prop("SourceWarehouseID", oSalesPos.oMember.get_lProp("WarehouseID", 0));
+                            oStockPos.oProperties.set_Prop("TargetWarehouseID", oSalesPos.oMember.get_lProp("WarehouseID", 0));
                         }
                         if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UseDeliveryDate", 0))
-                            oStockPos.oProperties.SetProp("MovementDate", oSalesPos.oMember.GetdtProp("DeliveryDate", new DateTime(0)));
+                            oStockPos.oProperties.set_Prop("MovementDate", oSalesPos.oMember.get_dtProp("DeliveryDate", new DateTime(0)));
 
-                        if (oPosComb.oMember.GetcProp("ConsumptionQuantity", decimal.Zero) != decimal.Zero)
+                        if (oPosComb.oMember.get_cProp("ConsumptionQuantity", decimal.Zero) != decimal.Zero)
                         {
                             // if ConsumptionQuantity set, book consumption quantity and unit; a single variant gets the same quantity
-                            oStockPos.oProperties.SetProp("Quantity", oPosComb.oMember.GetcProp("ConsumptionQuantity", decimal.Zero));
-                            oStockPos.oProperties.SetProp("Unit", oPosComb.oMember.GetsProp("ConsumptionUnit", ""));
+                            oStockPos.oProperties.set_Prop("Quantity", oPosComb.oMember.get_cProp("ConsumptionQuantity", decimal.Zero));
+                            oStockPos.oProperties.set_Prop("Unit", oPosComb.oMember.get_sProp("ConsumptionUnit", ""));
 
                             // With exactly one variant, that variant gets the consumption
                             // quantity. With several variants the quantity cannot be assigned, so
@@ -157,24 +157,24 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             if (oPosComb.Variants.Count() == 1)
                             {
                                 oPosCombVar = (SalesOrderPosCombVar)oPosComb.Variants[0];
-                                oPosCombVar.oMember.SetProp("Quantity", oStockPos.oProperties.GetcProp("Quantity", decimal.Zero));
+                                oPosCombVar.oMember.set_Prop("Quantity", oStockPos.oProperties.get_cProp("Quantity", decimal.Zero));
                             }
                         }
-                        if (oPosComb.oMember.GetlProp("StockInfoID", 0) != 0)
-                            oStockPos.oProperties.SetProp("StockInfoID", oPosComb.oMember.GetlProp("StockInfoID", 0));
+                        if (oPosComb.oMember.get_lProp("StockInfoID", 0) != 0)
+                            oStockPos.oProperties.set_Prop("StockInfoID", oPosComb.oMember.get_lProp("StockInfoID", 0));
 
                         // stock pos exists: update entry if ok
-                        int lStockPosID = oPosComb.oMember.GetlProp("StockPosID", 0);
+                        int lStockPosID = oPosComb.oMember.get_lProp("StockPosID", 0);
 
                         // In save-on-warning mode, any existing movement is always reversed and
                         // booked again instead of updated in place.
-                        if (oSalesOrder.oMember.GetbPropCache("mbSaveOnWarning", false) == true)
+                        if (oSalesOrder.oMember.get_bProp("mbSaveOnWarning", false) == true)
                             bReverse = lStockPosID != 0;
 
                         // check if position has to be reversed (cQuantity or cMainPosQuantity are negative)
                         if (bReverse == false)
-                            if ((oStockPos.oProperties.GetcProp("Quantity", decimal.Zero) >= decimal.Zero && oPosComb.oMember.GetcProp("MainPosQuantity", decimal.Zero) < decimal.Zero)
-                                                || (oStockPos.oProperties.GetcProp("Quantity", decimal.Zero) <= decimal.Zero && oPosComb.oMember.GetcProp("MainPosQuantity", decimal.Zero) > decimal.Zero))
+                            if ((oStockPos.oProperties.get_cProp("Quantity", decimal.Zero) >= decimal.Zero && oPosComb.oMember.get_cProp("MainPosQuantity", decimal.Zero) < decimal.Zero)
+                                                || (oStockPos.oProperties.get_cProp("Quantity", decimal.Zero) <= decimal.Zero && oPosComb.oMember.get_cProp("MainPosQuantity", decimal.Zero) > decimal.Zero))
                                 bReverse = true;
                         // Works out the warehouses the new booking would use, in the same way as
                         // the direction logic further below. Any difference from the stored
@@ -187,13 +187,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             // lWarehouseStock < 0 means stock goes in (inward). A negative
                             // quantity inverts the direction.
                             bDirection = oType.lWarehouseStock < 0;
-                            if (oStockPos.oProperties.GetcProp("Quantity", decimal.Zero) < decimal.Zero)
+                            if (oStockPos.oProperties.get_cProp("Quantity", decimal.Zero) < decimal.Zero)
                             {
                                 bDirection = !bDirection;
                             }
 
-                            lSourceWarehouseID = oStockPos.oProperties.GetlProp("SourceWarehouseID", 0);
-                            lTargetWarehouseID = oStockPos.oProperties.GetlProp("TargetWarehouseID", 0);
+                            lSourceWarehouseID = oStockPos.oProperties.get_lProp("SourceWarehouseID", 0);
+                            lTargetWarehouseID = oStockPos.oProperties.get_lProp("TargetWarehouseID", 0);
                             if (bDirection)
                             {
                                 if (DataTypeFunctions.Abs(oType.lWarehouseStock) != 2)
@@ -202,7 +202,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 }
                                 else
                                 {
-                                    lTargetWarehouseID = oSalesOrder.oMember.GetlPropCache("ConsignmentWarehouse", 0);
+                                    lTargetWarehouseID = oSalesOrder.oMember.get_lProp("ConsignmentWarehouse", 0);
                                 }
                             }
                             else
@@ -213,7 +213,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 }
                                 else
                                 {
-                                    lSourceWarehouseID = oSalesOrder.oMember.GetlPropCache("ConsignmentWarehouse", 0);
+                                    lSourceWarehouseID = oSalesOrder.oMember.get_lProp("ConsignmentWarehouse", 0);
                                 }
                             }
 
@@ -238,23 +238,23 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             if (bOk == false)
                             {
                                 sDesc = MF.gsTranslate(oClientInfo, "Position $1 ( $2, $3 ):");
-                                sDesc = StringFunctions.Replace(sDesc, "$1", oSalesPos.oMember.GetsPropCache("PosNumber", ""), true);
-                                sDesc = StringFunctions.Replace(sDesc, "$2", oPosComb.oMember.GetsProp("ProductNumber", ""), true);
-                                sDesc = StringFunctions.Replace(sDesc, "$3", StringFunctions.Replace(oPosComb.oMember.GetsProp("Name1", ""), "'", "\\'", true), true);
+                                sDesc = StringFunctions.Replace(sDesc, "$1", oSalesPos.oMember.get_sProp("PosNumber", ""), true);
+                                sDesc = StringFunctions.Replace(sDesc, "$2", oPosComb.oMember.get_sProp("ProductNumber", ""), true);
+                                sDesc = StringFunctions.Replace(sDesc, "$3", StringFunctions.Replace(oPosComb.oMember.get_sProp("Name1", ""), "'", "\\'", true), true);
                                 if (oClientInfo.oErrors.lCount() > 0)
-                                    oSalesOrder.oMember.SetProp("Message", oSalesOrder.oMember.GetsPropCache("Message", "") + sDesc + " " + oClientInfo.oErrors.oItem(0).sText + "\\n");
+                                    oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + sDesc + " " + oClientInfo.oErrors.oItem(0).sText + "\\n");
                                 else
-                                    oSalesOrder.oMember.SetProp("Message", oSalesOrder.oMember.GetsPropCache("Message", "") + sDesc + " " + MF.gsTranslate(oClientInfo, "Fehler bei Lagerbuchung") + "\\n");
+                                    oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + sDesc + " " + MF.gsTranslate(oClientInfo, "Fehler bei Lagerbuchung") + "\\n");
                                 return false;
                             }
                             // do not create new if booking is 0
-                            if (oStockPos.oProperties.GetcProp("Quantity", decimal.Zero) == decimal.Zero)
+                            if (oStockPos.oProperties.get_cProp("Quantity", decimal.Zero) == decimal.Zero)
                                 continue;
                             // new SessionPos
-                            oStockPos.oProperties.SetProp("PosID", 0);
-                            oStockPos.oProperties.SetProp("PosState", 0);
+                            oStockPos.oProperties.set_Prop("PosID", 0);
+                            oStockPos.oProperties.set_Prop("PosState", 0);
                             bOldPosRemoved = true;
-                            oPosComb.oMember.SetProp("StockPosID", 0);
+                            oPosComb.oMember.set_Prop("StockPosID", 0);
                         }
                         // check quantity sign
                         bool bChangedSign = false;
@@ -262,9 +262,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         // Stock movements carry positive quantities, so a negative quantity is
                         // flipped and the direction inverted. bChangedSign tells the
                         // variant/serial number XML that the sign was flipped.
-                        if (oStockPos.oProperties.GetcProp("Quantity", decimal.Zero) < decimal.Zero)
+                        if (oStockPos.oProperties.get_cProp("Quantity", decimal.Zero) < decimal.Zero)
                         {
-                            oStockPos.oProperties.SetProp("Quantity", -oStockPos.oProperties.GetcProp("Quantity", decimal.Zero));
+                            oStockPos.oProperties.set_Prop("Quantity", -oStockPos.oProperties.get_cProp("Quantity", decimal.Zero));
                             bDirection = !bDirection;
                             bChangedSign = true;
                         }
@@ -276,53 +276,53 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             // warehouse and the consignment warehouse.
                             if (DataTypeFunctions.Abs(oType.lWarehouseStock) != 2)
                             {
-                                oStockPos.oProperties.SetProp("MovementType", wfEnumMovementType.wfMovementTypeInward);
-                                oStockPos.oProperties.SetProp("TargetWarehouseID", 0);
+                                oStockPos.oProperties.set_Prop("MovementType", wfEnumMovementType.wfMovementTypeInward);
+                                oStockPos.oProperties.set_Prop("TargetWarehouseID", 0);
                             }
                             else
                             {
-                                oStockPos.oProperties.SetProp("MovementType", wfEnumMovementType.wfMovementTypeTransfer);
-                                oStockPos.oProperties.SetProp("TargetWarehouseID", oSalesOrder.oMember.GetlPropCache("ConsignmentWarehouse", 0));
+                                oStockPos.oProperties.set_Prop("MovementType", wfEnumMovementType.wfMovementTypeTransfer);
+                                oStockPos.oProperties.set_Prop("TargetWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse", 0));
                             }
                         }
                         else
                         {
                             if (DataTypeFunctions.Abs(oType.lWarehouseStock) != 2)
                             {
-                                oStockPos.oProperties.SetProp("MovementType", wfEnumMovementType.wfMovementTypeLeafin);
-                                oStockPos.oProperties.SetProp("SourceWarehouseID", 0);
+                                oStockPos.oProperties.set_Prop("MovementType", wfEnumMovementType.wfMovementTypeLeafin);
+                                oStockPos.oProperties.set_Prop("SourceWarehouseID", 0);
                             }
                             else
                             {
-                                oStockPos.oProperties.SetProp("MovementType", wfEnumMovementType.wfMovementTypeTransfer);
-                                oStockPos.oProperties.SetProp("SourceWarehouseID", oSalesOrder.oMember.GetlPropCache("ConsignmentWarehouse", 0));
+                                oStockPos.oProperties.set_Prop("MovementType", wfEnumMovementType.wfMovementTypeTransfer);
+                                oStockPos.oProperties.set_Prop("SourceWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse", 0));
                             }
                             // The valuation price is set only for outgoing movements. It is scaled
                             // to the booked unit: ConsumptionConversion wins over UnitConversion,
                             // and the raw price is used when both are zero. Example: 2.50 * 6 =
                             // 15.00.
-                            if (oPosComb.oMember.GetcProp("ConsumptionConversion", decimal.Zero) != decimal.Zero)
-                                oStockPos.oProperties.SetProp("Price", oPosComb.oMember.GetcProp("ValuationPrice", decimal.Zero) * oPosComb.oMember.GetcProp("ConsumptionConversion", decimal.Zero));
-                            else if (oPosComb.oMember.GetcProp("UnitConversion", decimal.Zero) != decimal.Zero)
-                                oStockPos.oProperties.SetProp("Price", oPosComb.oMember.GetcProp("ValuationPrice", decimal.Zero) * oPosComb.oMember.GetcProp("UnitConversion", decimal.Zero));
+                            if (oPosComb.oMember.get_cProp("ConsumptionConversion", decimal.Zero) != decimal.Zero)
+                                oStockPos.oProperties.set_Prop("Price", oPosComb.oMember.get_cProp("ValuationPrice", decimal.Zero) * oPosComb.oMember.get_cProp("ConsumptionConversion", decimal.Zero));
+                            else if (oPosComb.oMember.get_cProp("UnitConversion", decimal.Zero) != decimal.Zero)
+                                oStockPos.oProperties.set_Prop("Price", oPosComb.oMember.get_cProp("ValuationPrice", decimal.Zero) * oPosComb.oMember.get_cProp("UnitConversion", decimal.Zero));
                             else
-                                oStockPos.oProperties.SetProp("Price", oPosComb.oMember.GetcProp("ValuationPrice", decimal.Zero));
+                                oStockPos.oProperties.set_Prop("Price", oPosComb.oMember.get_cProp("ValuationPrice", decimal.Zero));
                         }
 
                         // save serial numbers
-                        if (oPosComb.oMember.GetlProp("HasVariants", 0) != 0
-                            || oPosComb.oMember.GetlProp("HasSerialNumbers", 0) != 0)
-                            oStockPos.oProperties.SetProp("ProductInfo", SalesOrderPosTools.gsGetStockVariantXmlComb(oClientInfo, oSalesOrder, oSalesPos, oPosComb, true, bChangedSign));
+                        if (oPosComb.oMember.get_lProp("HasVariants", 0) != 0
+                            || oPosComb.oMember.get_lProp("HasSerialNumbers", 0) != 0)
+                            oStockPos.oProperties.set_Prop("ProductInfo", SalesOrderPosTools.gsGetStockVariantXmlComb(oClientInfo, oSalesOrder, oSalesPos, oPosComb, true, bChangedSign));
 
                         // save customized stock movement type
-                        if (oPosComb.oMember.GetlProp("CustomizedStockMovementType", 0) != 0)
-                            oStockPos.oProperties.SetProp("MovementType", oPosComb.oMember.GetlProp("CustomizedStockMovementType", 0));
+                        if (oPosComb.oMember.get_lProp("CustomizedStockMovementType", 0) != 0)
+                            oStockPos.oProperties.set_Prop("MovementType", oPosComb.oMember.get_lProp("CustomizedStockMovementType", 0));
 
                         var oEventParam = new DynamicObject();
-                        oEventParam.SetProp("SalesOrder", oSalesOrder);
-                        oEventParam.SetProp("SalesPos", oSalesPos);
-                        oEventParam.SetProp("SessionPos", oStockPos);
-                        oEventParam.SetProp("SessionPosComb", oPosComb);
+                        oEventParam.set_Prop("SalesOrder", oSalesOrder);
+                        oEventParam.set_Prop("SalesPos", oSalesPos);
+                        oEventParam.set_Prop("SessionPos", oStockPos);
+                        oEventParam.set_Prop("SessionPosComb", oPosComb);
                         // Subscribers can modify the session position or set NoStockBookings to
                         // suppress the booking. Errors are cleared afterwards, so anything an
                         // event handler reports is not taken into the error text below.
@@ -332,9 +332,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                         // With NoStockBookings set, no movement is written, and an existing
                         // StockPosID stays as it is.
-                        if (oEventParam.GetbPropCache("NoStockBookings",false))
+                        if (oEventParam.get_bProp("NoStockBookings",false))
                             bOk = true;
-                        else if (oSalesPos.oMember.GetbPropCache("PosDeleted",false))
+                        else if (oSalesPos.oMember.get_bProp("PosDeleted",false))
                         {
                             // delete position when geschäftsobjektposition deleted
                             if (bOldPosRemoved)
@@ -344,41 +344,41 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                             // you have to set to 0 because session pos id is !=0 after deleting the position
                             if (bOk)
-                                oPosComb.oMember.SetProp("StockPosID", 0);
+                                oPosComb.oMember.set_Prop("StockPosID", 0);
                         }
                         else
                         {
                             // save session position direct
-                            bOk = oStockPos.bSavePositionDirect(oClientInfo, oSalesOrder.oMember.GetlPropCache("StockSessionID", 0), eStockProcessMode);
+                            bOk = oStockPos.bSavePositionDirect(oClientInfo, oSalesOrder.oMember.get_lProp("StockSessionID", 0), eStockProcessMode);
                             // A PosID is taken over only when the save produced one. This also
                             // holds when bOk is false, so a saved row is still linked.
-                            if (oStockPos.oProperties.GetlProp("PosID", 0) != 0)
+                            if (oStockPos.oProperties.get_lProp("PosID", 0) != 0)
                             {
-                                oPosComb.oMember.SetProp("StockPosID", oStockPos.oProperties.GetlProp("PosID", 0));
+                                oPosComb.oMember.set_Prop("StockPosID", oStockPos.oProperties.get_lProp("PosID", 0));
                                 // The cost price is taken from the booked stock price. This needs
                                 // the normal process mode, because in save-on-warning mode the
                                 // movement is reversed and rebooked on every save.
-                                if (DataMethods.gbGetDBValue(oClientInfo, "SalesValuationPriceFromStock", "tdProducts", "ProductID=" + oPosComb.oMember.GetlProp("ProductID", 0).ToString(), false))
+                                if (DataMethods.gbGetDBValue(oClientInfo, "SalesValuationPriceFromStock", "tdProducts", "ProductID=" + oPosComb.oMember.get_lProp("ProductID", 0).ToString(), false))
                                 {
                                     if(eStockProcessMode == wfEnumStockProcessModes.SaveOnWarning)
                                     {
                                         sDesc = MF.gsTranslate(oClientInfo, "Pos $1: Beim Artikel $2 $3 wurde die Option \"Roherlösermittlung auf Basis Lagerwert\" gesetzt. Diese kann nicht in Verbindung mit der Grundlagenoption \"Belege trotz Warnungen speichern\" verwendet werden. Bitte ändern Sie eine der beiden Optionen.");
-                                        sDesc = StringFunctions.Replace(sDesc, "$1", oSalesPos.oMember.GetsPropCache("PosNumber", ""), true);
-                                        sDesc = StringFunctions.Replace(sDesc, "$2", oPosComb.oMember.GetsProp("ProductNumber", ""), true);
-                                        sDesc = StringFunctions.Replace(sDesc, "$3", StringFunctions.Replace(oPosComb.oMember.GetsProp("Name1", ""), "'", "\\'", true), true);
-                                        oSalesOrder.oMember.SetProp("Message", oSalesOrder.oMember.GetsPropCache("Message", "") + sDesc);
+                                        sDesc = StringFunctions.Replace(sDesc, "$1", oSalesPos.oMember.get_sProp("PosNumber", ""), true);
+                                        sDesc = StringFunctions.Replace(sDesc, "$2", oPosComb.oMember.get_sProp("ProductNumber", ""), true);
+                                        sDesc = StringFunctions.Replace(sDesc, "$3", StringFunctions.Replace(oPosComb.oMember.get_sProp("Name1", ""), "'", "\\'", true), true);
+                                        oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + sDesc);
                                         return false;
                                     }
 
                                     // Reads from the primary data source without locks, so the
                                     // price written in the same save by bSavePositionDirect is
                                     // visible here.
-                                    Decimal cPrice = DataMethods.gcGetDBValue(oClientInfo, "Price", "tdStockSessionPos WITH (NOLOCK)", "PosID=" + oStockPos.oProperties.GetlProp("PosID", 0).ToString(), decimal.Zero, wfEnumDataSources.wfDataSourceData);
-                                    string cUnit = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdStockSessionPos WITH (NOLOCK)", "PosID=" + oStockPos.oProperties.GetlProp("PosID", 0).ToString(), "", wfEnumDataSources.wfDataSourceData);
+                                    Decimal cPrice = DataMethods.gcGetDBValue(oClientInfo, "Price", "tdStockSessionPos WITH (NOLOCK)", "PosID=" + oStockPos.oProperties.get_lProp("PosID", 0).ToString(), decimal.Zero, wfEnumDataSources.wfDataSourceData);
+                                    string cUnit = DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdStockSessionPos WITH (NOLOCK)", "PosID=" + oStockPos.oProperties.get_lProp("PosID", 0).ToString(), "", wfEnumDataSources.wfDataSourceData);
                                     Decimal cUnitConversion;
                                     cUnitConversion = 0m;
                                     Boolean bUnitConversionDivide = false;
-                                    ProductUnit.gbGetUnitConversion(oClientInfo, oPosComb.oMember.GetlProp("ProductID",0), ref cUnitConversion, ref bUnitConversionDivide, cUnit);
+                                    ProductUnit.gbGetUnitConversion(oClientInfo, oPosComb.oMember.get_lProp("ProductID",0), ref cUnitConversion, ref bUnitConversionDivide, cUnit);
 
                                     // Converts the stock price to the component's unit, for
                                     // example 10.00 * 6 = 60.00, or 10.00 / 6 when the conversion
@@ -391,7 +391,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                             cPrice = cPrice * cUnitConversion;
                                     }
 
-                                    oPosComb.oMember.SetProp("ValuationPrice", cPrice);
+                                    oPosComb.oMember.set_Prop("ValuationPrice", cPrice);
 
                                     Int32 intInternalRevenue = DataTypeFunctions.glCInt(GeneralProperties.gsGetGeneralPropertyCache(oClientInfo, "Sales_CombinationRevenue", 0));
                                     // Internal revenue is recalculated here only when
@@ -407,14 +407,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (bOk == false)
                         {
                             sDesc = MF.gsTranslate(oClientInfo, "Position $1 ( $2, $3 ):");
-                            sDesc = StringFunctions.Replace(sDesc, "$1", oSalesPos.oMember.GetsPropCache("PosNumber", ""), true);
-                            sDesc = StringFunctions.Replace(sDesc, "$2", oPosComb.oMember.GetsProp("ProductNumber", ""), true);
-                            sDesc = StringFunctions.Replace(sDesc, "$3", StringFunctions.Replace(oPosComb.oMember.GetsProp("Name1", ""), "'", "\\'", true), true);
+                            sDesc = StringFunctions.Replace(sDesc, "$1", oSalesPos.oMember.get_sProp("PosNumber", ""), true);
+                            sDesc = StringFunctions.Replace(sDesc, "$2", oPosComb.oMember.get_sProp("ProductNumber", ""), true);
+                            sDesc = StringFunctions.Replace(sDesc, "$3", StringFunctions.Replace(oPosComb.oMember.get_sProp("Name1", ""), "'", "\\'", true), true);
 
                             if (oClientInfo.oErrors.lCount() > 0)
-                                oSalesOrder.oMember.SetProp("Message", oSalesOrder.oMember.GetsPropCache("Message", "") + sDesc + " " + oClientInfo.oErrors.oItem(0).sText + "\\n");
+                                oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + sDesc + " " + oClientInfo.oErrors.oItem(0).sText + "\\n");
                             else
-                                oSalesOrder.oMember.SetProp("Message", oSalesOrder.oMember.GetsPropCache("Message", "") + sDesc + " " + MF.gsTranslate(oClientInfo, "Fehler bei Lagerbuchung") + "\\n");
+                                oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + sDesc + " " + MF.gsTranslate(oClientInfo, "Fehler bei Lagerbuchung") + "\\n");
                             return false;
                         }
                     }
@@ -424,29 +424,29 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (Editions.gbCheckDBEditions(oClientInfo, "KFM1,FIL"))
                         {
                             // positions raw quantity difference
-                            if (oPosComb.oMember.GetbPropCache("PosDeleted", false) == true || oSalesPos.oMember.GetbPropCache("PosDeleted", false) == true)
+                            if (oPosComb.oMember.get_bProp("PosDeleted", false) == true || oSalesPos.oMember.get_bProp("PosDeleted", false) == true)
                                 // deleted geschäftsobjektposition ->reverse whole combination quantity
-                                cChange = -oPosComb.oMember.GetcProp("MainPosQuantity", decimal.Zero);
+                                cChange = -oPosComb.oMember.get_cProp("MainPosQuantity", decimal.Zero);
                             else
-                                cChange = oPosComb.oMember.GetcProp("BaseQuantityS", decimal.Zero)
-                                                    - oPosComb.oMember.GetcProp("MainPosQuantity", decimal.Zero);
+                                cChange = oPosComb.oMember.get_cProp("BaseQuantityS", decimal.Zero)
+                                                    - oPosComb.oMember.get_cProp("MainPosQuantity", decimal.Zero);
 
                             cChange = oType.lWarehouseStock * cChange;
                             // The update is relative, Stock = Stock + change, so concurrent
                             // bookings add together instead of overwriting each other.
                             sCmd = "Stock = Stock + " + DataTypeFunctions.Str(cChange);
-                            bOk = DataMethods2.glDBUpdate(oClientInfo, "tdProducts", sCmd, "ProductID=" + oPosComb.oMember.GetlProp("ProductID", 0).ToString()) != 0;
+                            bOk = DataMethods2.glDBUpdate(oClientInfo, "tdProducts", sCmd, "ProductID=" + oPosComb.oMember.get_lProp("ProductID", 0).ToString()) != 0;
 
                             // Meldebestand unterschritten? => Warnung an Benutzer
                             if (oType.lWarehouseStock < 0)
                                 if (GeneralProperties.glGetGeneralProperty(oClientInfo, "Sales_StockWarning", 0, 0, 0) != 0)
-                                    if (decimal.Zero > DataMethods.gcGetDBValue(oClientInfo, "Stock-StockNotification", "tdProducts", "ProductID=" + oPosComb.oMember.GetlProp("ProductID", 0).ToString(), decimal.Zero))
+                                    if (decimal.Zero > DataMethods.gcGetDBValue(oClientInfo, "Stock-StockNotification", "tdProducts", "ProductID=" + oPosComb.oMember.get_lProp("ProductID", 0).ToString(), decimal.Zero))
                                     {
                                         sDesc = MF.gsTranslate(oClientInfo, "Position $1 ( $2, $3 ): Meldebestand unterschritten");
-                                        sDesc = StringFunctions.Replace(sDesc, "$1", DataTypeFunctions.gsCStr(oSalesPos.oMember.GetlProp("PosNumber", 0)), true);
-                                        sDesc = StringFunctions.Replace(sDesc, "$2", oPosComb.oMember.GetsProp("ProductNumber", ""), true);
-                                        sDesc = StringFunctions.Replace(sDesc, "$3", StringFunctions.Replace(oPosComb.oMember.GetsProp("Name1", ""), "'", "\\'", true), true);
-                                        oSalesOrder.oMember.SetProp("Message", oSalesOrder.oMember.GetsPropCache("Message", "") + sDesc + "\\n");
+                                        sDesc = StringFunctions.Replace(sDesc, "$1", DataTypeFunctions.gsCStr(oSalesPos.oMember.get_lProp("PosNumber", 0)), true);
+                                        sDesc = StringFunctions.Replace(sDesc, "$2", oPosComb.oMember.get_sProp("ProductNumber", ""), true);
+                                        sDesc = StringFunctions.Replace(sDesc, "$3", StringFunctions.Replace(oPosComb.oMember.get_sProp("Name1", ""), "'", "\\'", true), true);
+                                        oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + sDesc + "\\n");
                                     }
                         }
                     }

@@ -23,17 +23,17 @@ public class SalesOrderPosComm
     {
         // Resets every commission field before loading the new representative's group, so nothing
         // carries over from the previous representative.
-        oMember["Representative"] = lRepresentativeID;
-        oMember["CommissionBase"] = 0;
-        oMember["CommissionDueType"] = 0;
-        oMember["CommissionGroup"] = "";
-        oMember["GroupRate"] = 0;
-        oMember["IndividualRate"] = 0;
-        oMember["IndividualValue"] = 0;
-        oMember["CustomerPaymentRate"] = 0;
-        oMember["PaymentSum"] = 0;
-        oMember["PaymentCompleted"] = 0;
-        oMember["GroupScale"] = 0;
+        oMember.set_Prop("Representative", lRepresentativeID);
+        oMember.set_Prop("CommissionBase", 0);
+        oMember.set_Prop("CommissionDueType", 0);
+        oMember.set_Prop("CommissionGroup", "");
+        oMember.set_Prop("GroupRate", 0);
+        oMember.set_Prop("IndividualRate", 0);
+        oMember.set_Prop("IndividualValue", 0);
+        oMember.set_Prop("CustomerPaymentRate", 0);
+        oMember.set_Prop("PaymentSum", 0);
+        oMember.set_Prop("PaymentCompleted", 0);
+        oMember.set_Prop("GroupScale", 0);
         string sCommissionGroup  = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "CommissionGroup","tdRepresentatives","RepresentativeID=" + lRepresentativeID.ToString(),"");
         return gbSetCommissionGroup(oClientInfo, oSalesOrder, oSalesPos, sCommissionGroup);
     }
@@ -51,18 +51,17 @@ public class SalesOrderPosComm
 
         // Cleared first so an empty or unknown group leaves no rate from a previous group behind;
         // CommissionBase and CommissionDueType keep their earlier values in that case.
-        oMember["CommissionGroup"] = "";
-        oMember["GroupRate"] = 0;
+        oMember.set_Prop("CommissionGroup", "");
+        oMember.set_Prop("GroupRate", 0);
         if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCommissionGroupL))
         {
             rs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCommissionGroups","CommissionGroupName=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sCommissionGroupL));
             if (!rs.EOF)
             {
-                oMember["CommissionBase"] = rs.get_Fields("CommissionBase").lValue;
-                oMember["CommissionDueType"] = rs.get_Fields("CommissionDueType").lValue;
-                oMember["CommissionGroup"] = sCommissionGroupL;
-                oMember["GroupRate"] = rs.get_Fields("CommissionRate").cValue;
-
+                oMember.set_Prop("CommissionBase", rs.get_Fields("CommissionBase").lValue);
+                oMember.set_Prop("CommissionDueType", rs.get_Fields("CommissionDueType").lValue);
+                oMember.set_Prop("CommissionGroup", sCommissionGroupL);
+                oMember.set_Prop("GroupRate", rs.get_Fields("CommissionRate").cValue);
                 //' staffelgruppe setzen
                 if (dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "CommissionRate", "tdCommissionGroupRates", "CommissionGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sCommissionGroupL)))
                 {
@@ -74,8 +73,7 @@ public class SalesOrderPosComm
                 {
                     bGroupScale = false;
                 }
-                oMember["GroupScale"] = dorrador.Sys.Tools.DataTypeFunctions.glCInt(bGroupScale);
-
+                oMember.set_Prop("GroupScale", dorrador.Sys.Tools.DataTypeFunctions.glCInt(bGroupScale));
                 // Product tables are consulted only when the group has no scale; with a scale, a
                 // zero scale result still falls through to the product-group tables below.
                 if (cCommissionRate == decimal.Zero  && !bGroupScale)
@@ -98,14 +96,13 @@ public class SalesOrderPosComm
                 // specific table yields a non-zero rate.
                 if (cCommissionRate != decimal.Zero)
                     //'nur wenn eine Rate gefunden wurde bestehende nicht überschreiben
-                    oMember["GroupRate"] = cCommissionRate;
+                    oMember.set_Prop("GroupRate", cCommissionRate);
             }
         }
         dorrador.Sys.Tools.DynamicObject oMemberRaise = new dorrador.Sys.Tools.DynamicObject();
-        oMemberRaise["SalesOrder"] = oSalesOrder;
-        oMemberRaise["SalesOrderPos"] = oSalesPos;
-        oMemberRaise["SalesOrderPosCom"] = this;
-
+        oMemberRaise.set_Prop("SalesOrder", oSalesOrder);
+        oMemberRaise.set_Prop("SalesOrderPos", oSalesPos);
+        oMemberRaise.set_Prop("SalesOrderPosCom", this);
         // The after-event runs even when no group was found; its failure is the only way this
         // method returns false.
         if (!dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrderPos", "SetCommissionGroup", "", oMemberRaise))
@@ -118,10 +115,9 @@ public class SalesOrderPosComm
     {
         decimal cRate;
         dorrador.Sys.Tools.DynamicObject oMemberRaise = new dorrador.Sys.Tools.DynamicObject();
-        oMemberRaise["SalesOrder"] = oSalesOrder;
-        oMemberRaise["SalesOrderPos"] = oSalesPos;
-        oMemberRaise["SalesOrderPosComm"] = this;
-
+        oMemberRaise.set_Prop("SalesOrder", oSalesOrder);
+        oMemberRaise.set_Prop("SalesOrderPos", oSalesPos);
+        oMemberRaise.set_Prop("SalesOrderPosComm", this);
         // A before-event handler can set Exit to skip the calculation; the method then reports
         // success and leaves Commission as it was.
         dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrderPosComm","CalcCommission","", oMemberRaise);
@@ -136,7 +132,7 @@ public class SalesOrderPosComm
         if (cRate != decimal.Zero)
         {
             //' feste Provision der Einzelposition wird direkt zugewiesen
-            oMember["Commission"] = cRate;
+            oMember.set_Prop("Commission", cRate);
             return bRet;
         }
         else
@@ -164,7 +160,7 @@ public class SalesOrderPosComm
         // survive.
         if(cRate == decimal.Zero)
         {
-            oMember["Commission"] = 0;
+            oMember.set_Prop("Commission", 0);
             return bRet;
         }
 
@@ -172,21 +168,21 @@ public class SalesOrderPosComm
         {
             // CommissionBase 0 treats the rate as a percentage of InternalTurnover, rounded to 2
             // places: rate 5 on 1234.50 gives 61.725, stored as 61.73 under mathematic rounding.
-            oMember["Commission"] = dorrador.Sys.Tools.DataTypeFunctions.gcRound((cRate * oSalesPos.oMember.get_cProp("InternalTurnover", decimal.Zero))/new decimal(100), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundMathematic);
+            oMember.set_Prop("Commission", dorrador.Sys.Tools.DataTypeFunctions.gcRound((cRate * oSalesPos.oMember.get_cProp("InternalTurnover", decimal.Zero))/new decimal(100), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundMathematic));
         }
         else if(oMember.get_lProp("CommissionBase", 0) == 1)
         {
-            oMember["Commission"] = dorrador.Sys.Tools.DataTypeFunctions.gcRound((cRate * oSalesPos.oMember.get_cProp("InternalRevenue", decimal.Zero))/new decimal(100), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundMathematic);
+            oMember.set_Prop("Commission", dorrador.Sys.Tools.DataTypeFunctions.gcRound((cRate * oSalesPos.oMember.get_cProp("InternalRevenue", decimal.Zero))/new decimal(100), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundMathematic));
         }
         else if (oMember.get_lProp("CommissionBase", 0) == 2)
         {
             // CommissionBase 2 and 3 treat the rate as an amount per unit, not a percentage: rate
             // 0.50 on 12 units gives 6.00; no division by 100.
-            oMember["Commission"] = dorrador.Sys.Tools.DataTypeFunctions.gcRound(cRate * oSalesPos.oMember.get_cProp("BaseQuantity", decimal.Zero), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundMathematic);
+            oMember.set_Prop("Commission", dorrador.Sys.Tools.DataTypeFunctions.gcRound(cRate * oSalesPos.oMember.get_cProp("BaseQuantity", decimal.Zero), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundMathematic));
         }
         else if (oMember.get_lProp("CommissionBase", 0) == 3)
         {
-            oMember["Commission"] = dorrador.Sys.Tools.DataTypeFunctions.gcRound(cRate * oSalesPos.oMember.get_cProp("Quantity", decimal.Zero), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundMathematic);
+            oMember.set_Prop("Commission", dorrador.Sys.Tools.DataTypeFunctions.gcRound(cRate * oSalesPos.oMember.get_cProp("Quantity", decimal.Zero), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundMathematic));
         }
         // A CommissionBase outside 0 to 3 leaves Commission unchanged from any earlier value, so a
         // stale result can remain.

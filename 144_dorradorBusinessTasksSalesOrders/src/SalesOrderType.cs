@@ -161,39 +161,39 @@ namespace dorrador.BusinessTasks.Sales.Orders
             // false; callers must check the result before using the object.
             if (rs.EOF)
                 return false;
-            this.lOrderType = rs.Fields("OrderType").lValue;
-            this.sTypeInitials = rs.Fields("TypeInitials").sValue;
-            this.sTypeDesc = rs.Fields("TypeDesc").sValue;
+            this.lOrderType = rs.get_Fields("OrderType").lValue;
+            this.sTypeInitials = rs.get_Fields("TypeInitials").sValue;
+            this.sTypeDesc = rs.get_Fields("TypeDesc").sValue;
             // A NULL print description falls back to the plain description, so sTypePrintDesc is
             // never left unset for printing.
-            if (!DataTypeFunctions.IsDBNull(rs.Fields("TypePrintDesc").Value))
-                this.sTypePrintDesc = rs.Fields("TypePrintDesc").sValue;
+            if (!DataTypeFunctions.IsDBNull(rs.get_Fields("TypePrintDesc").Value))
+                this.sTypePrintDesc = rs.get_Fields("TypePrintDesc").sValue;
             else
                 this.sTypePrintDesc = this.sTypeDesc;
-            this.sNumberRange = rs.Fields("NumberRange").sValue;
-            this.lStateInput = rs.Fields("StateInput").lValue;
-            this.lStateOutput = rs.Fields("StateOutput").lValue;
-            this.lWarehouseStock = rs.Fields("WarehouseStock").lValue;
-            this.lFincancials = rs.Fields("Fincancials").lValue;
-            this.lRevenueStat = rs.Fields("RevenueStat").lValue;
-            this.bInitialOrder = rs.Fields("InitialOrder").bValue;
-            this.bCreateInDialog = rs.Fields("CreateInDialog").bValue;
-            this.lMenuPosition = rs.Fields("MenuPosition").lValue;
-            this.bValidity = rs.Fields("Validity").bValue;
-            this.bShowPrices = rs.Fields("ShowPrices").bValue;
-            this.lPlanningOperation = rs.Fields("PlanningOperation").lValue;
-            this.bIsOffer = rs.Fields("IsOffer").bValue;
-            this.lQuantityStat = rs.Fields("QuantityStat").lValue;
-            this.bIsBlanketOrder = rs.Fields("IsBlanketOrder").bValue;
-            this.bDirectPayment = rs.Fields("DirectPayment").bValue;
+            this.sNumberRange = rs.get_Fields("NumberRange").sValue;
+            this.lStateInput = rs.get_Fields("StateInput").lValue;
+            this.lStateOutput = rs.get_Fields("StateOutput").lValue;
+            this.lWarehouseStock = rs.get_Fields("WarehouseStock").lValue;
+            this.lFincancials = rs.get_Fields("Fincancials").lValue;
+            this.lRevenueStat = rs.get_Fields("RevenueStat").lValue;
+            this.bInitialOrder = rs.get_Fields("InitialOrder").bValue;
+            this.bCreateInDialog = rs.get_Fields("CreateInDialog").bValue;
+            this.lMenuPosition = rs.get_Fields("MenuPosition").lValue;
+            this.bValidity = rs.get_Fields("Validity").bValue;
+            this.bShowPrices = rs.get_Fields("ShowPrices").bValue;
+            this.lPlanningOperation = rs.get_Fields("PlanningOperation").lValue;
+            this.bIsOffer = rs.get_Fields("IsOffer").bValue;
+            this.lQuantityStat = rs.get_Fields("QuantityStat").lValue;
+            this.bIsBlanketOrder = rs.get_Fields("IsBlanketOrder").bValue;
+            this.bDirectPayment = rs.get_Fields("DirectPayment").bValue;
             // The same DirectPayment column is read twice: as a flag in bDirectPayment and as a
             // number in lDirectPayment, so both follow one stored value.
-            this.lDirectPayment = rs.Fields("DirectPayment").lValue;
-            this.bSetCompleted = rs.Fields("SetCompleted").bValue;
-            this.lValuationPriceType = rs.Fields("ValuationPriceType").lValue;
-            this.bValuationPriceRefresh = rs.Fields("ValuationPriceRefresh").bValue;
-            this.bCurrRateRefresh = rs.Fields("CurrRateRefresh").bValue;
-            this.lDefaultState = rs.Fields("DefaultState").lValue;
+            this.lDirectPayment = rs.get_Fields("DirectPayment").lValue;
+            this.bSetCompleted = rs.get_Fields("SetCompleted").bValue;
+            this.lValuationPriceType = rs.get_Fields("ValuationPriceType").lValue;
+            this.bValuationPriceRefresh = rs.get_Fields("ValuationPriceRefresh").bValue;
+            this.bCurrRateRefresh = rs.get_Fields("CurrRateRefresh").bValue;
+            this.lDefaultState = rs.get_Fields("DefaultState").lValue;
             // This field is read through the indexer rather than Fields(), which is expected to
             // yield the same field value.
             this.bCloseProjectPerProjectState = rs["CloseProjectPerProjectState"].bValue;

@@ -1,4 +1,5 @@
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.BusinessTasks.Stock.StockMovement.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;

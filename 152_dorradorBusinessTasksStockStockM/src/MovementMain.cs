@@ -236,12 +236,13 @@ namespace dorrador.BusinessTasks.Stock.StockMovement {
             return this.msGetPossibleIDsReservation(oStockInfo);
           }
 
-          // The procedure number selects a cached entry "assembly.name"; both parts are used to
-          // create the valuation object, so a value without a dot fails at asProcedure[1].
+          // The procedure number selects a cached entry "assembly.name" (split at the last dot);
+          // both parts are used to create the valuation object, so a value without a dot fails
+          // at asProcedure[1].
           lProcedure = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "StockWithDrawalProcedure", "tdProducts", "ProductID=" + oStockInfo.lCurrentProductID.ToString(), 0, wfEnumDataSources.wfDataSourceData);
           //Prozedur zur Abbuchung vornehmen
           sProcedure = oStockInfo.oClientInfo.oSessionCache.gsGetValue("Stock", "WithDrawalType", "StockWithDrawalFunction" + lProcedure.ToString(), "0");
-          asProcedure = StringFunctions.Split(sProcedure, ".");
+          asProcedure = System.Text.RegularExpressions.Regex.Split(sProcedure, @"\.(?=[^.]*$)");
           //Liste der passenden Bestände zurückgeben
 
                     //Prüfen, ob Lagersperren beachtet werden sollen

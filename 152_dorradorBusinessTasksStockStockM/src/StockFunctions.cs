@@ -228,10 +228,9 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             {
                 lStockWithDrawalProcedure = DataMethods.glGetDBValue(oClientInfo, "StockWithDrawalProcedure", "tdProducts", "ProductID=" + lProductID.ToString(), 0);
                 sStockWithDrawalFunction = DataMethods.gsGetDBValue(oClientInfo, "StockWithDrawalFunction", "tdStockWithDrawalTypes", "StockWithDrawalID=" + lStockWithDrawalProcedure.ToString(), "");
-                // StockWithDrawalFunction must have at least two dot-separated parts. The first
-                // names the assembly and the second names both the namespace segment and the
-                // class.
-                sStockWithDrawalProcedure = StringFunctions.Split(sStockWithDrawalFunction, ".");
+                // StockWithDrawalFunction is split at its last dot: the part before names the
+                // assembly, the part after names both the namespace segment and the class.
+                sStockWithDrawalProcedure = System.Text.RegularExpressions.Regex.Split(sStockWithDrawalFunction, @"\.(?=[^.]*$)");
 
                 oParams = new DynamicObject();
                 oParams.set_Prop("ProductID", lProductID);

@@ -97,7 +97,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
                 // Saves the quantity actually reserved again, which may be less than
                 // QuantityToAssigned. The row is found by assignment, stocktake, warehouse and
                 // variant, the same key the INSERT grouped by.
-                Sys.Data.DataMethods2.glDBUpdate(oclientinfo, "tdStockReservationInventory", "QuantityAssigned=" + Sys.Tools.DataTypeFunctions.Str(oReservationAssignment.oMember.get_cProp("QuantityAssigned", decimal.Zero)), "ReservationPosAssignID=" + rsInventory.get_Item("ReservationPosAssignID").lValue.ToString() + " AND InventoryID=" + lInventoryID.ToString() + " AND WarehouseID=" + rsInventory.get_Item("WarehouseID").lValue.ToString() + " AND VariantID=" + rsInventory.get_Item("VariantID").lValue.ToString());
+                Sys.Data.DataMethods2.glDBUpdate(oclientinfo, "tdStockReservationInventory", "QuantityAssigned=" + Sys.Tools.DataTypeFunctions.Str(oReservationAssignment.oMember["QuantityAssigned", decimal.Zero]), "ReservationPosAssignID=" + rsInventory.get_Item("ReservationPosAssignID").lValue.ToString() + " AND InventoryID=" + lInventoryID.ToString() + " AND WarehouseID=" + rsInventory.get_Item("WarehouseID").lValue.ToString() + " AND VariantID=" + rsInventory.get_Item("VariantID").lValue.ToString());
                 rsInventory.MoveNext();
             }
             return true;

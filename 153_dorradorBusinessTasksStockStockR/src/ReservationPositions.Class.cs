@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
     public ReservationPosition this[int lIndex] {get{
       if (mcolPositions==null)
         mcolPositions=new Collection();
-      return(ReservationPosition)mcolPositions.get_Item(lIndex);} }
+      return(ReservationPosition)mcolPositions[lIndex];} }
     /// <summary>
     /// indexer by string
     /// </summary>
@@ -37,7 +37,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
       if (mcolPositions==null)
         mcolPositions=new Collection();
       if  (mcolPositions.get_bItemExists(sKey))
-        return(ReservationPosition)mcolPositions.get_Item(sKey);
+        return(ReservationPosition)mcolPositions[sKey];
       return null;} }
     /// <summary>
     /// The number of elements

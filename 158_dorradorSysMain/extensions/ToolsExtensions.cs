@@ -22,6 +22,12 @@ namespace dorrador.Sys.Tools
         public static string UCase(this string sValue) => StringFunctions.UCase(sValue);
         public static int InStr(this string sValue, string sFind) => StringFunctions.InStr(-1, sValue, sFind);
         public static string gsFormatNumber(this decimal cValue, int lDecimals = 0) => DataTypeFunctions.gsFormatNumber(cValue, lDecimals);
+        public static bool IsDate(this string sValue) => DataTypeFunctions.gbDate(sValue);
+        public static bool gbDate(this string sValue) => DataTypeFunctions.gbDate(sValue);
+        public static System.DateTime gdtCDate(this object vntValue) => DataTypeFunctions.gdtCDate(vntValue);
+        public static string gsDate2Sql(this object vntDate) => DataTools.gsDate2Sql(vntDate);
+        public static bool IsNumeric(this string sValue) => DataTypeFunctions.IsNumeric(sValue);
+        public static bool IsDBNull(this object vntValue) => System.Convert.IsDBNull(vntValue);
         // DynamicObject.cProp is the default member, an indexer to C#: the callers' get_cProp form.
         public static decimal get_cProp(this DynamicObject oObject, string sProperty, decimal cDefault = 0, bool bCheckType = false) => oObject[sProperty, cDefault, bCheckType];
         public static string gsGetXMLText(this string sXml, string sElement, string sDefault = "") => dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sXml, sElement, sDefault);

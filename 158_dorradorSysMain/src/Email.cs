@@ -156,6 +156,14 @@ namespace dorrador.Sys.Email
         public EMailAddress(string sAddress)
         {
             sAddress = sAddress ?? "";
+            // "mail$,$AddressID$,$ContactID": the callers pass the address and contact they know.
+            string[] asPart = sAddress.Split(new[] { "$,$" }, StringSplitOptions.None);
+            if (asPart.Length > 1)
+            {
+                sAddress = asPart[0];
+                lAddressID = dorrador.Sys.Tools.DataTypeFunctions.glCInt(asPart[1]);
+                if (asPart.Length > 2) lContactID = dorrador.Sys.Tools.DataTypeFunctions.glCInt(asPart[2]);
+            }
             int lOpen = sAddress.IndexOf('<'), lClose = sAddress.LastIndexOf('>');
             if (lOpen < 0 || lClose < lOpen) { sEMail = sAddress.Trim(); return; }
             sEMail = sAddress.Substring(lOpen + 1, lClose - lOpen - 1).Trim();

@@ -248,14 +248,20 @@ namespace dorrador.Sys.Email
             return "";
         }
 
-        /// <summary>The recipients of a mail template (tdMailTemplateAddresses, kind 1 To, 2 CC, 3 BCC).</summary>
+        /// <summary>
+        /// The recipients of a mail template (tdMailTemplateAddressListPos: address, contact or
+        /// mailing list; AddressType 1 To, 2 CC, 3 BCC).
+        /// </summary>
         public void gAddTemplateAdresses(ClientInfo oClientInfo, int lTemplateID)
         {
-            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "AddressType, EMail", "tdMailTemplateAddresses", "MailTemplateID=@ID", new QueryParams("ID", lTemplateID), "", "");
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*", "tdMailTemplateAddressListPos", "MailTemplateID=@ID", new QueryParams("ID", lTemplateID), "", "");
             for (; !rs.EOF; rs.MoveNext())
             {
+                EMailAddress o = new EMailAddress { lAddressID = rs["AddressID"].lValue, lContactID = rs["ContactID"].lValue, lMailingListID = rs["SubMailingListID"].lValue };
+                o.SetEMail(oClientInfo);
+                o.SetEMailAlias(oClientInfo);
                 int lType = rs["AddressType"].lValue;
-                (lType == 2 ? colCC : lType == 3 ? colBCC : colTo).Add(new EMailAddress(rs["EMail"].sValue));
+                (lType == 2 ? colCC : lType == 3 ? colBCC : colTo).Add(o);
             }
         }
 

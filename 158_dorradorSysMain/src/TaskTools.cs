@@ -18,5 +18,18 @@ namespace dorrador.BusinessTasks.Base.General
                 "UserName=@User AND TaskDone=0 AND NOT EXISTS(SELECT ReadID FROM tsTaskReads WHERE tsTaskReads.TaskID=tsTasks.TaskID" +
                 " AND tsTaskReads.ReadState<>0 AND tsTaskReads.UserName=@User)", oParams, "DISTINCT TaskID");
         }
+
+        /// <summary>
+        /// The task teams the user belongs to (tsTaskTeamMembers), as a comma list of their IDs for
+        /// "TaskTeam IN (...)"; empty when none.
+        /// </summary>
+        public static string gsGetUserTaskTeams(ClientInfo oClientInfo, string sUser)
+        {
+            FastRecordset oFrs = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "TaskTeamID", "tsTaskTeamMembers", "UserName=@User", new QueryParams("User", sUser));
+            string sTeams = "";
+            for (; oFrs != null && !oFrs.EOF; oFrs.MoveNext())
+                sTeams += (sTeams.Length > 0 ? "," : "") + oFrs[0].lValue;
+            return sTeams;
+        }
     }
 }

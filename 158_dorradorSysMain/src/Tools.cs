@@ -10,6 +10,31 @@ namespace dorrador.Sys.Main
     /// </summary>
     public class Tools
     {
+        /// <summary>
+        /// Checks a new password against the password rules of the general properties (minimum
+        /// length, digits, letters, special characters), as the portal's login checks them; sMsg
+        /// tells the first rule broken.
+        /// </summary>
+        public static bool gbCheckPasswordSecurity(ClientInfo oClientInfo, string sPassword, ref string sMsg)
+        {
+            int lLength = GeneralProperties.glGetGeneralProperty(oClientInfo, "CMSSecurity_PasswordLength", 0);
+            if (lLength > 0 && sPassword.Length < lLength)
+            {
+                sMsg = Dictionary.gsTranslate(oClientInfo, "Das Kennwort muss mindestens $1 Zeichen lang sein").Replace("$1", lLength.ToString());
+                return false;
+            }
+            string sRule = null;
+            if (GeneralProperties.glGetGeneralProperty(oClientInfo, "CMSSecurity_UseNumbers", 0) != 0 && !System.Linq.Enumerable.Any(sPassword, c => c >= '0' && c <= '9'))
+                sRule = "Das Kennwort muss mindestens eine Zahl enthalten";
+            else if (GeneralProperties.glGetGeneralProperty(oClientInfo, "CMSSecurity_UseAlpha", 0) != 0 && !System.Linq.Enumerable.Any(sPassword, c => (c >= 'a' && c <= 'z') || (c >= 'A' && c <= 'Z')))
+                sRule = "Das Kennwort muss mindestens einen Buchstaben enthalten";
+            else if (GeneralProperties.glGetGeneralProperty(oClientInfo, "CMSSecurity_UseSpecialChars", 0) != 0 && !System.Linq.Enumerable.Any(sPassword, c => !char.IsLetterOrDigit(c) || c > 'z'))
+                sRule = "Das Kennwort muss mindestens ein Sonderzeichen enthalten";
+            if (sRule == null) return true;
+            sMsg = Dictionary.gsTranslate(oClientInfo, sRule);
+            return false;
+        }
+
         public static int glGetUIVersion(ClientInfo oClientInfo)
         {
             return DataTypeFunctions.glCInt(Settings.gsGetSetting(oClientInfo, "UIVersion", ""));

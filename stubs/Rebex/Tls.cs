@@ -36,3 +36,12 @@ namespace Rebex.Net
 		}
 	}
 }
+
+namespace Rebex.Mail
+{
+	/// <summary>A mail message as the Exchange provider hands it on (subject only here).</summary>
+	public class MailMessage
+	{
+		public string Subject { get; set; } = "";
+	}
+}

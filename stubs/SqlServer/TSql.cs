@@ -51,6 +51,33 @@ namespace SqlServer
         {
             int p = 0;
             var nodes = Parse(sql, ref p, false);
+            // DECLARE @a INT = 1, @b INT = 2 ahead of a statement (the paged reads): the values
+            // stand in for the names.
+            if (nodes.Count > 0 && Is(nodes[0], "DECLARE"))
+            {
+                var vars = new Dictionary<string, N>(StringComparer.OrdinalIgnoreCase);
+                int i = 1;
+                for (; i + 3 < nodes.Count && nodes[i].K == 'w' && nodes[i].S.StartsWith("@") && nodes[i + 2].S == "="; i += 4)
+                {
+                    vars[nodes[i].S] = nodes[i + 3];
+                    if (i + 4 < nodes.Count && nodes[i + 4].S == ",") i++;
+                }
+                nodes = Subst(nodes.GetRange(i, nodes.Count - i), vars);
+            }
+            // UPDATE t SET ... FROM t a JOIN ...: T-SQL updates the rows of a, where PostgreSQL
+            // would join t with a second copy a; the two are tied row by row through ctid.
+            int f = nodes.FindIndex(n => Is(n, "FROM"));
+            if (nodes.Count > 1 && Is(nodes[0], "UPDATE") && f > 0 && f + 2 < nodes.Count && Is(nodes[f + 1], nodes[1].S))
+            {
+                N a = Is(nodes[f + 2], "AS") && f + 3 < nodes.Count ? nodes[f + 3] : nodes[f + 2];
+                if (a.K == 'w' && !new[] { "WHERE", "INNER", "LEFT", "RIGHT", "JOIN", "CROSS", "FULL" }.Any(k => Is(a, k)))
+                {
+                    int q = 0, w = nodes.FindIndex(n => Is(n, "WHERE"));
+                    var tie = Parse(nodes[1].S + ".ctid = " + a.S + ".ctid", ref q, false);
+                    if (w < 0) nodes.AddRange(new[] { new N { K = 'w', S = "WHERE" } }.Concat(tie));
+                    else nodes = nodes.Take(w + 1).Concat(new[] { new N { K = 'g', Kids = nodes.Skip(w + 1).ToList() }, new N { K = 'w', S = "AND" } }).Concat(tie).ToList();
+                }
+            }
             Collect(nodes, names);
             return R(nodes);
         }
@@ -104,6 +131,9 @@ namespace SqlServer
         }
 
         static bool At(string s, int p, char c) => p < s.Length && s[p] == c;
+
+        static List<N> Subst(List<N> L, Dictionary<string, N> vars) =>
+            L.Select(n => n.K == 'g' ? new N { K = 'g', Kids = Subst(n.Kids, vars) } : n.K == 'w' && vars.TryGetValue(n.S, out N v) ? v : n).ToList();
 
         static void Collect(List<N> nodes, Dictionary<string, string> names)
         {

@@ -185,7 +185,7 @@ public class AspSystemTests : IClassFixture<AspSystemTests.WebApp>
             Directory.CreateDirectory(Path.Combine(msRoot, "phone"));
             foreach (string f in Directory.GetFiles(sWeb, "*.aspx").Concat(Directory.GetFiles(Path.Combine(sWeb, "phone"), "*.aspx")).Concat(new[] { Path.Combine(sWeb, "Web.config"), Path.Combine(sWeb, "Global.asax") }))
                 File.Copy(f, msRoot + f.Substring(sWeb.Length));
-            foreach (string f in Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll").Where(f => !Path.GetFileName(f).StartsWith("Microsoft.TestPlatform") && !Path.GetFileName(f).StartsWith("Microsoft.VisualStudio")))
+            foreach (string f in Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll").Where(f => !Path.GetFileName(f).StartsWith("Microsoft.TestPlatform") && !Path.GetFileName(f).StartsWith("Microsoft.VisualStudio") && !Path.GetFileName(f).StartsWith("xunit.runner.visualstudio")))
                 File.Copy(f, Path.Combine(msRoot, "bin", Path.GetFileName(f)));
             File.Copy(typeof(WebHost.Program).Assembly.Location, Path.Combine(msRoot, "bin", "host.exe"));
 

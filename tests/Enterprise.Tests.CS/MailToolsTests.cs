@@ -229,7 +229,8 @@ public class MailToolsTests
         FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 9951, "SMTPPort", ((IPEndPoint)oListener.LocalEndpoint).Port.ToString());
         Task<string> tData = Task.Run(() => msReceiveOne(oListener));
 
-        SaveMailParams oParams = goSendParams(9951, "to@127.0.0.1", "Offer 9951");
+        // The callers' form "mail$,$AddressID$,$ContactID".
+        SaveMailParams oParams = goSendParams(9951, "to@127.0.0.1$,$0$,$0", "Offer 9951");
         Assert.True(MailTools.gbSaveMail(oClientInfo, oParams));
         Assert.Contains("Offer 9951", tData.Result);
         oListener.Stop();
@@ -340,5 +341,96 @@ public class MailToolsTests
         colCommands = mFetch(oClientInfo);
         Assert.DoesNotContain("RETR 1", colCommands);
         Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdMailInfos", "OrigFolderID=9961"));
+    }
+
+    [Fact]
+    public void LogoutEmptiesTheDeletedFolderOnlyForAUserWhoAsksForIt()
+    {
+        var oClientInfo = goSession();
+        mFolder(oClientInfo, 9971, "mfDeleted", "ADM");
+        FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 9971, "User", "ADM");
+        goSaveMail(oClientInfo, 9971, "a@x.test", "Gone", "ADM");
+        DataMethods2.glDBDelete(oClientInfo, "tdMailDefaultProperties", "UserID='ADM' AND PropertyName='AutoClearDeletedFolder'");
+
+        string sMsg = "";
+        Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "Workplace", "Logout", "", ref sMsg));
+        Assert.NotEqual("", FolderFunctions.gsGetFolderMailIDs(oClientInfo, 9971));
+
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailDefaultProperties(UserID,PropertyName,PropertyValue) VALUES ('ADM','AutoClearDeletedFolder','-1')");
+        Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "Workplace", "Logout", "", ref sMsg));
+        DataMethods2.glDBDelete(oClientInfo, "tdMailDefaultProperties", "UserID='ADM' AND PropertyName='AutoClearDeletedFolder'");
+        Assert.Equal("", FolderFunctions.gsGetFolderMailIDs(oClientInfo, 9971));
+    }
+
+    // The service's settings are read through the global cache.
+    static void mClearSettingsCache(ClientInfo oClientInfo)
+    {
+        foreach (string sSetting in new[] { "DorradorMailServiceURL", "DorradorMailServicePW" })
+            DataMethods.gCleargsGetDBValueGlobalCache(oClientInfo, "SettingValue", "tsSettings", "Setting='" + sSetting + "'", null, "");
+    }
+
+    [Fact]
+    public void MailWebServiceSendsOnlyWhenItsUrlIsSetAndItAnswersOk()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tsSettings", "Setting LIKE 'DorradorMailService%'");
+        mClearSettingsCache(oClientInfo);
+        Assert.False(MailTools.gbSendMailDorradorWebService(oClientInfo, wfEnumBodyFormat.BodyFormatPlain, "a@127.0.0.1", "b@127.0.0.1", "", "", "S", "B"));
+
+        var oListener = new TcpListener(IPAddress.Loopback, 0);
+        oListener.Start();
+        string sUrl = "http://127.0.0.1:" + ((IPEndPoint)oListener.LocalEndpoint).Port + "/MailService.asmx";
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsSettings(Setting,SettingValue) VALUES ('DorradorMailServiceURL','" + sUrl + "'),('DorradorMailServicePW','pw')");
+        mClearSettingsCache(oClientInfo);
+        Task<string> tRequest = Task.Run(() =>
+        {
+            using (TcpClient oClient = oListener.AcceptTcpClient())
+            {
+                var oStream = oClient.GetStream();
+                var oIn = new StreamReader(oStream, Encoding.UTF8);
+                int lLength = 0;
+                for (string sLine; (sLine = oIn.ReadLine()) != "";)
+                    if (sLine.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase)) lLength = int.Parse(sLine.Substring(15).Trim());
+                char[] ac = new char[lLength];
+                for (int lRead = 0; lRead < lLength;) lRead += oIn.Read(ac, lRead, lLength - lRead);
+                string sAnswer = "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"><soap:Body>" +
+                    "<gsSendMailAttachmentsResponse xmlns=\"http://tempuri.org/\"><gsSendMailAttachmentsResult>OK;</gsSendMailAttachmentsResult></gsSendMailAttachmentsResponse></soap:Body></soap:Envelope>";
+                byte[] ab = Encoding.UTF8.GetBytes(sAnswer);
+                byte[] abHead = Encoding.ASCII.GetBytes("HTTP/1.1 200 OK\r\nContent-Type: text/xml; charset=utf-8\r\nContent-Length: " + ab.Length + "\r\nConnection: close\r\n\r\n");
+                oStream.Write(abHead, 0, abHead.Length);
+                oStream.Write(ab, 0, ab.Length);
+                return new string(ac);
+            }
+        });
+        Assert.True(MailTools.gbSendMailDorradorWebService(oClientInfo, wfEnumBodyFormat.BodyFormatPlain, "a@127.0.0.1", "b@127.0.0.1", "", "", "Subject 9981", "B"));
+        Assert.Contains("Subject 9981", tRequest.Result);
+        oListener.Stop();
+        DataMethods2.glDBDelete(oClientInfo, "tsSettings", "Setting LIKE 'DorradorMailService%'");
+    }
+
+
+    [Fact]
+    public void KeywordReportZippedInAMailIsImportedByTheFolderRule()
+    {
+        var oClientInfo = goSession();
+        mFolder(oClientInfo, 9981, "mfIncome", "MT3");
+        foreach (string sTable in new[] { "tdMailRules", "tdMailRuleConditions", "tdMailRuleActions", "tdMailRuleActionProperties" })
+            DataMethods2.glDBDelete(oClientInfo, sTable, "MailRuleID=9981");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailRules(MailRuleID,FolderID,OnSave,AllConditions) VALUES (9981,9981,-1,0)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailRuleConditions(MailRuleID,MailConditionName) VALUES (9981,'Always')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailRuleActions(MailRuleID,MailActionName) VALUES (9981,'ImportAttachment')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailRuleActionProperties(MailRuleID,MailActionName,ActionName,ActionProp) VALUES (9981,'ImportAttachment','ImportReason','GoogleKeywordReport')");
+        DataMethods2.glDBDelete(oClientInfo, "tdGoogleImportKeywordReport", "Keyword='erp9981'");
+
+        var oZip = new MemoryStream();
+        using (var oArchive = new System.IO.Compression.ZipArchive(oZip, System.IO.Compression.ZipArchiveMode.Create, true))
+        using (var oOut = new StreamWriter(oArchive.CreateEntry("report.xml").Open()))
+            oOut.Write("<report><table><columns><column name=\"campaign\"/><column name=\"keyword\"/><column name=\"clicks\"/></columns>" +
+                "<rows><row campaign=\"Winter\" keyword=\"erp9981\" clicks=\"12\"/></rows></table></report>");
+        var oMail = new EMail { lFolderID = 9981, sOwner = "MT3", sSubject = "Keyword report", oFrom = new EMailAddress("ads@x.test") };
+        oMail.colAttachments.Add(new EMailContent { sContentDisposition = "attachment", sContentDispositionFileName = "report-xml.zip", asContentBody = oZip.ToArray() }, "Z");
+        Assert.True(oMail.gbSaveInfo(oClientInfo));
+
+        Assert.Equal(12m, DataMethods.gcGetDBValue(oClientInfo, "Clicks", "tdGoogleImportKeywordReport", "Keyword='erp9981' AND Campain='Winter'"));
     }
 }

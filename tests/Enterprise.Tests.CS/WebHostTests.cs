@@ -1,3 +1,4 @@
+using System.Linq;
 using System;
 using System.Diagnostics;
 using System.IO;
@@ -38,7 +39,7 @@ public class WebHostTests
     {
         string root = Path.Combine(Path.GetTempPath(), "webhost" + Guid.NewGuid().ToString("N"));
         Directory.CreateDirectory(Path.Combine(root, "bin"));
-        foreach (string f in Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "dorrador.*.dll"))
+        foreach (string f in Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll").Where(f => !Path.GetFileName(f).StartsWith("Microsoft.TestPlatform") && !Path.GetFileName(f).StartsWith("Microsoft.VisualStudio") && !Path.GetFileName(f).StartsWith("xunit.runner.visualstudio")))
             File.Copy(f, Path.Combine(root, "bin", Path.GetFileName(f)));
         string host = Path.Combine(root, "bin", "host.exe");
         File.Copy(typeof(WebHost.Program).Assembly.Location, host);

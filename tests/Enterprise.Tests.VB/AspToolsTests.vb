@@ -182,17 +182,21 @@ Public Class AspToolsTests
         IO.Directory.CreateDirectory(IO.Path.Combine(sAppPath, "ie50", "System", "Menu"))
         IO.File.WriteAllText(IO.Path.Combine(sAppPath, "ie50", "System", "Menu", "MainMenuWorkplace.xml"), "<Menu/>")
         oClientInfo.sAppPath = sAppPath
-        DataMethods2.glDBDelete(oClientInfo, "tsTasks", "UserName='ADM'")
+        DataMethods2.glDBDelete(oClientInfo, "tsTasks", "TaskID IN (9701, 9702)")
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsTasks (TaskID, UserName, TaskDone) VALUES (9701, 'ADM', 0), (9702, 'ADM', -1)")
         DataMethods2.glDBDelete(oClientInfo, "tsSettings", "Setting='VersionInfo'")
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsSettings (Setting, SettingValue) VALUES ('VersionInfo', '" & dorrador.Sys.License.License.glGetVersionInfo() & "')")
         ClientValues.gbSetClientValue(oClientInfo, "LoginProcedures", "")
 
-        Dim sMenu = AspMenu.gsWriteMainMenu(oClientInfo, Nothing, "MainMenuWorkplace", "Start")
-        Assert.Contains("id=""menu""", sMenu)
-        Assert.Contains(HttpUtility.UrlEncode("Sie haben 1 neue Aufgaben."), sMenu)
-        Assert.DoesNotContain("neue+Aufgaben", AspMenu.gsWriteMainMenu(oClientInfo, Nothing, "MainMenuWorkplace", "Start"))
-        IO.Directory.Delete(sAppPath, True)
+        Try
+            Dim sMenu = AspMenu.gsWriteMainMenu(oClientInfo, Nothing, "MainMenuWorkplace", "Start")
+            Assert.Contains("id=""menu""", sMenu)
+            Assert.Contains(HttpUtility.UrlEncode("Sie haben 1 neue Aufgaben."), sMenu)
+            Assert.DoesNotContain("neue+Aufgaben", AspMenu.gsWriteMainMenu(oClientInfo, Nothing, "MainMenuWorkplace", "Start"))
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tsTasks", "TaskID IN (9701, 9702)")
+            IO.Directory.Delete(sAppPath, True)
+        End Try
     End Sub
 
     <Fact>
@@ -339,7 +343,10 @@ Public Class AspToolsTests
     <Fact>
     Public Sub RssFeedReadsTheItemsOfItsChannel()
         Dim oListener As New HttpListener()
-        Dim lPort = 39077
+        Dim oFree As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        oFree.Start()
+        Dim lPort = CType(oFree.LocalEndpoint, IPEndPoint).Port
+        oFree.Stop()
         oListener.Prefixes.Add("http://127.0.0.1:" & lPort & "/")
         oListener.Start()
         Dim oServe = Threading.Tasks.Task.Run(

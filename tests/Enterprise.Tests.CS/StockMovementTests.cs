@@ -1,0 +1,162 @@
+using System;
+using System.Data;
+using dorrador.Sys.Data;
+using dorrador.Sys.DataConnection;
+using dorrador.Sys.Main;
+using dorrador.Sys.Tools;
+using dorrador.BusinessTasks.Stock.StockMovement;
+using Xunit;
+using Lock = dorrador.BusinessTasks.Stock.StockLock.StockLock;
+
+// 152 dorrador.BusinessTasks.Stock.StockMovement (with 002's withdrawal by valuation group, reached
+// by the name its tdStockWithDrawalTypes row holds, and 155's valuation) and 155's ProductReOrg
+// server process, on the rows of their sections in db/schema.sql, from the session a successful
+// login leaves.
+public class StockMovementTests
+{
+    const string ClientID = "wf00000000-0000-0000-0000-000000000001";
+
+    static ClientInfo goSession()
+    {
+        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
+        {
+            cnn.Open();
+            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
+            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
+            oParam.Value = ClientID;
+            cmd.Parameters.Add(oParam);
+            cmd.ExecuteNonQuery();
+        }
+        return ClientLogin.goGetClientInfo(ClientID, "");
+    }
+
+    // The stock and journals of a product start empty.
+    static ClientInfo goPrepare(int lProductID)
+    {
+        var oClientInfo = goSession();
+        string sMains = "StockMainID IN (SELECT StockMainID FROM tdStockMain WHERE ProductID=" + lProductID + ")";
+        DataMethods2.glDBDelete(oClientInfo, "tdStockJournalWarehouse", "JournalMainID IN (SELECT JournalMainID FROM tdStockJournalMain WHERE ProductID=" + lProductID + ")");
+        DataMethods2.glDBDelete(oClientInfo, "tdStockJournalMain", "ProductID=" + lProductID);
+        DataMethods2.glDBDelete(oClientInfo, "tdStockWarehouses", sMains);
+        DataMethods2.glDBDelete(oClientInfo, "tdStockMain", "ProductID=" + lProductID);
+        DataMethods2.glDBDelete(oClientInfo, "tdProductStockInfo", "ProductID=" + lProductID);
+        return oClientInfo;
+    }
+
+    // Movement type 1 adds to the target warehouse, type 2 removes from the source warehouse.
+    static bool gbBook(ClientInfo oClientInfo, int lPosID, int lType, int lProductID, int lWarehouseID, decimal cQuantity, decimal cPrice)
+    {
+        var oProps = new DynamicObject();
+        oProps.set_Prop("PosID", lPosID);
+        oProps.set_Prop("MovementType", lType);
+        oProps.set_Prop("ProductID", lProductID);
+        oProps.set_Prop(lType == 1 ? "TargetWarehouseID" : "SourceWarehouseID", lWarehouseID);
+        oProps.set_Prop("Quantity", cQuantity);
+        oProps.set_Prop("Unit", "Stk");
+        oProps.set_Prop("Price", cPrice);
+        oProps.set_Prop("MovementDate", DateTime.Today);
+        oProps.set_Prop("DivisionNr", oClientInfo.oClientProperties.lDivisionNr);
+        return new Stock().bCreateNewMovement(oClientInfo, oProps);
+    }
+
+    static decimal gcStock(ClientInfo oClientInfo, int lProductID, int lWarehouseID) =>
+        DataMethods.gcGetDBValue(oClientInfo, "SUM(w.WarehouseQuantity)", "tdStockWarehouses w INNER JOIN tdStockMain m ON w.StockMainID=m.StockMainID",
+            "m.ProductID=" + lProductID + " AND w.WarehouseID=" + lWarehouseID, 0m);
+
+    static bool gbHasError(ClientInfo oClientInfo, int lNumber)
+    {
+        foreach (clsError oError in oClientInfo.oErrors) if (oError.lNumber == lNumber) return true;
+        return false;
+    }
+
+    [Fact]
+    public void ReceiptAndWithdrawalMoveStockAndWriteTheJournals()
+    {
+        var oClientInfo = goPrepare(9521);
+        Assert.True(gbBook(oClientInfo, 95211, 1, 9521, 9521, 10m, 2.5m));
+        // The balances a withdrawal may use come from 002 ValuationGroup, named by the product's
+        // withdrawal procedure: "StockMainID:ProductID:WarehouseID".
+        string sIDs = StockFunctions.gsGetPossibleIDs(oClientInfo, 9521, 0, 9521);
+        Assert.EndsWith(":9521:9521", sIDs);
+
+        Assert.True(gbBook(oClientInfo, 95212, 2, 9521, 9521, 4m, 0m));
+
+        Assert.Equal(6m, gcStock(oClientInfo, 9521, 9521));
+        Assert.Equal(6m, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdStockMain", "ProductID=9521", 0m));
+        Assert.Equal(10m, DataMethods.gcGetDBValue(oClientInfo, "QuantityAdded", "tdStockJournalMain", "PosID=95211", 0m));
+        Assert.Equal(4m, DataMethods.gcGetDBValue(oClientInfo, "j.QuantityRemoved", "tdStockJournalWarehouse j INNER JOIN tdStockJournalMain m ON j.JournalMainID=m.JournalMainID", "m.PosID=95212", 0m));
+        // 155 keeps the product's stock and its average stock price.
+        Assert.Equal(6m, DataMethods.gcGetDBValue(oClientInfo, "Stock", "tdProductStockInfo", "ProductID=9521 AND DivisionNr=0 AND VariantID=0", 0m));
+        Assert.Equal(2.5m, DataMethods.gcGetDBValue(oClientInfo, "AverageStockPrice", "tdProductStockInfo", "ProductID=9521 AND DivisionNr=0 AND VariantID=0", 0m));
+    }
+
+    [Fact]
+    public void WithdrawalBeyondTheStockIsRefusedWhereNegativeStockIsNotAllowed()
+    {
+        var oClientInfo = goPrepare(9522);
+        Assert.True(gbBook(oClientInfo, 95221, 1, 9522, 9521, 3m, 1m));
+
+        Assert.False(gbBook(oClientInfo, 95222, 2, 9522, 9521, 5m, 0m));
+        Assert.True(gbHasError(oClientInfo, 1002));
+        // Rolled back: the stock and journals stay as the receipt left them.
+        Assert.Equal(3m, gcStock(oClientInfo, 9522, 9521));
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "PosID", "tdStockJournalMain", "PosID=95222"));
+    }
+
+    [Fact]
+    public void NegativeStockIsBookedWhereProductAndWarehouseAllowIt()
+    {
+        var oClientInfo = goPrepare(9523);
+        Assert.True(gbBook(oClientInfo, 95231, 2, 9523, 9522, 2m, 0m));
+        Assert.Equal(-2m, gcStock(oClientInfo, 9523, 9522));
+    }
+
+    [Fact]
+    public void ALockedWarehouseIsNotWithdrawnFrom()
+    {
+        var oClientInfo = goPrepare(9522);
+        Assert.True(gbBook(oClientInfo, 95223, 1, 9522, 9521, 3m, 1m));
+        Lock.gbResetLock(oClientInfo, 95210, "Inventory");
+        Assert.NotEqual(0, Lock.glSetLock(oClientInfo, 95210, "Inventory", "INVENTORY", 9521));
+        try
+        {
+            // Movement type 2 is not among the lock's exclusions: no balance is left to use.
+            Assert.Equal("", StockFunctions.gsGetPossibleIDs(goSession(), 9522, 0, 9521));
+            oClientInfo = goSession();
+            Assert.False(gbBook(oClientInfo, 95224, 2, 9522, 9521, 1m, 0m));
+            Assert.True(gbHasError(oClientInfo, 1002));
+        }
+        finally
+        {
+            Lock.gbResetLock(oClientInfo, 95210, "Inventory");
+        }
+        Assert.True(gbBook(goSession(), 95225, 2, 9522, 9521, 1m, 0m));
+        Assert.Equal(2m, gcStock(oClientInfo, 9522, 9521));
+    }
+
+    [Fact]
+    public void ProductReOrgServerProcessSetsTheValuationPrice()
+    {
+        var oClientInfo = goPrepare(9521);
+        Assert.True(gbBook(oClientInfo, 95213, 1, 9521, 9521, 4m, 3m));
+        // Revenue base 2: the valuation price is the average stock price.
+        DataMethods2.glDBUpdate(oClientInfo, "tdProducts", "RevenueBase=2", "ProductID=9521");
+        DataMethods2.glDBUpdate(oClientInfo, "tdProductStockInfo", "ValuationPrice=0", "ProductID=9521");
+        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='ProductReOrg'");
+        try
+        {
+            int lCount = 0;
+            Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "ProductReOrg", "<ReOrgItemList>9521_0</ReOrgItemList>", ref lCount));
+            Assert.Equal(1, lCount);
+            bool bEnd = false;
+            int lItem = 0;
+            while (!bEnd)
+                Assert.True(ServerProcess.gbProcessItems(oClientInfo, "ProductReOrg", ref bEnd, ref lItem));
+        }
+        finally
+        {
+            DataMethods2.glDBUpdate(oClientInfo, "tdProducts", "RevenueBase=0", "ProductID=9521");
+        }
+        Assert.Equal(3m, DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", "ProductID=9521 AND DivisionNr=0 AND VariantID=0", 0m));
+    }
+}
