@@ -625,7 +625,6 @@ CREATE TABLE tdProductDimensions (
   ProductID   integer,
   DimensionID integer,
   OrderIndex  integer NOT NULL DEFAULT 0,
-  Mandetory   smallint NOT NULL DEFAULT -1,
   ValueType   integer NOT NULL DEFAULT 0,
   MinValue    varchar(100),
   MaxValue    varchar(100),
@@ -1455,6 +1454,10 @@ INSERT INTO tdWarehouseDivisions (WarehouseID, DivisionID) VALUES (9521, 1), (95
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, StockWithDrawalProcedure) VALUES
   (9521, 'P-9521', 'Stk', 1), (9522, 'P-9522', 'Stk', 1);
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, StockWithDrawalProcedure, AllowNegative) VALUES (9523, 'P-9523', 'Stk', 1, 1);
+-- 013 FrontendApp.ASPStockVariants: the variant dialogs leave out expired dimension values and
+-- show the validity of each variant.
+ALTER TABLE tdDimensionValues ADD COLUMN IF NOT EXISTS IsExpired smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD COLUMN IF NOT EXISTS ValidTo timestamp;
 -- 155: the days of journal a valuation averages over (0: all), and the recalculation of the
 -- products' valuations, a server process.
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Stock_ValuationDays', '0');

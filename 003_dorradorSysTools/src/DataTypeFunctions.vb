@@ -36,6 +36,11 @@ Public Class DataTypeFunctions
         wfSTR = wfDataTypeString
         wfCUR = wfDataTypeNumber
         wfINT = wfDataTypeInt
+        wfNumeric = wfDataTypeNumber
+        wfCStr = wfDataTypeString
+        wfCInt = wfDataTypeInt
+        wfCDate = wfDataTypeDate
+        wfCCur = wfDataTypeNumber
     End Enum
 
     Public Enum wfEnumDateFormats
@@ -66,6 +71,16 @@ Public Class DataTypeFunctions
         wfRoundModeUp = 2
         ''' <summary>Normale Rundung (>=5) !!!</summary>
         wfRoundModeBusiness = 3
+        wfRoundUp = wfRoundModeUp
+        wfRoundAlwaysUp = wfRoundModeUp
+        wfRoundDown = wfRoundModeDown
+        wfRoundNearest = wfRoundModeNormal
+        wfRoundMathematic = wfRoundModeNormal
+        wfRoundMathematical = wfRoundModeNormal
+        wfRoundStandard = wfRoundModeNormal
+        wfRoundDoubles = wfRoundModeNormal
+        wfRoundQuantity = wfRoundModeNormal
+        wfRoundCommercial = wfRoundModeBusiness
     End Enum
     ''' <summary>Nullwert-Konstante für einen Date-Wert</summary>
     Public Const dtNull As Date = Nothing
@@ -888,7 +903,7 @@ Public Class DataTypeFunctions
 
     Public Shared Function gcRound(ByVal cValue As Decimal,
                                    ByVal lDecimals As Integer,
-                                   ByVal nRoundMode As wfEnumRoundMode) As Decimal
+                                   Optional ByVal nRoundMode As wfEnumRoundMode = wfEnumRoundMode.wfRoundModeNormal) As Decimal
         Return gcRound(cValue, CShort(lDecimals), nRoundMode)
     End Function
 

@@ -218,13 +218,13 @@ Public Class CMSSiteType
 
         sCondition = "DataViewName = " & DataTools.gsStr2Sql(sDataViewTable) & " AND " & sCondition
 
-        rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsDataViewFields", sCondition, , , PublicEnums.wfEnumDataSources.wfDataSourceData)
+        rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsDataViewFields", sCondition, , , Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         ' If there are no matching fields, the method returns early with False and creates no
         ' action group.
         If rs.EOF Then Exit Function
 
-        sDesc = DataMethods.gsGetDBValue(oClientInfo, "DataViewDesc", "tsDataViewTables", "DataViewName=" & DataTools.gsStr2Sql(sDataViewTable), , PublicEnums.wfEnumDataSources.wfDataSourceData)
+        sDesc = DataMethods.gsGetDBValue(oClientInfo, "DataViewDesc", "tsDataViewTables", "DataViewName=" & DataTools.gsStr2Sql(sDataViewTable), , Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         lGroupID = DesignAction.lGetGroupID(oClientInfo, sDesc, True)
 
         ' A field from the Detail category yields a token such as $DataViewLink_Orders_Qty$. Every
@@ -276,7 +276,7 @@ Public Class CMSSiteType
 
         rsDataViews = DataMethods.grsGetDBRecordset(oClientInfo, "DataViewName", "tsUserDataViewTables", "UserDataViewID=" & lDataView)
         Do While rsDataViews.EOF = False
-            sDesc = DataMethods.gsGetDBValue(oClientInfo, "DataViewDesc", "tsDataViewTables", "DataViewName=" & DataTools.gsStr2Sql(rsDataViews("DataViewName").sValue), , PublicEnums.wfEnumDataSources.wfDataSourceData)
+            sDesc = DataMethods.gsGetDBValue(oClientInfo, "DataViewDesc", "tsDataViewTables", "DataViewName=" & DataTools.gsStr2Sql(rsDataViews("DataViewName").sValue), , Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             lGroupID = DesignAction.lGetGroupID(oClientInfo, sDesc, True)
             oCol = DataViewTools.gcolGetDataViewFields(oClientInfo, rsDataViews("DataViewName").sValue, "*")
 
@@ -331,7 +331,7 @@ Public Class CMSSiteType
         DesignAction.bAddGroup(oClientInfo, "InfoView", 999)
 
         rs = DataMethods.grsGetDBRecordset(oClientInfo, "iv.InfoViewDesc,iv.InfoViewName,iv.Edition,ivg.InfoViewGroupDesc,ivg.Edition As GroupEdition", _
-            "tsInfoViews iv LEFT JOIN tsInfoViewGroups ivg ON iv.InfoViewGroup=ivg.InfoViewGroupName", , , , PublicEnums.wfEnumDataSources.wfDataSourceData)
+            "tsInfoViews iv LEFT JOIN tsInfoViewGroups ivg ON iv.InfoViewGroup=ivg.InfoViewGroupName", , , , Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While rs.EOF = False
             'Edition prüfen
             If Editions.gbCheckUserEditions(oClientInfo, rs(4).sValue) = True Then

@@ -9,6 +9,8 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using dorrador.FrontendSystem.AspTools;
 using dorrador.BusinessTasks.Stock.StockVariants;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
+using Extensions = dorrador.Sys.Data.Extensions;
 
 namespace dorrador.FrontendApp.ASPStockVariants
 {

@@ -43,7 +43,7 @@ Public Class DynamicForm
 
         oInfo = CType(oCMSInfo, ASPCMSInfo)
         sXMLParams = oInfo.sTransferHTML
-        rsConfig = grsGetDBRecordset(oInfo.oClientInfo, , "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID, , , wfEnumDataSources.wfDataSourceData)
+        rsConfig = grsGetDBRecordset(oInfo.oClientInfo, "*", "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID, , , wfEnumDataSources.wfDataSourceData)
 
         If rsConfig.EOF = True Then
             'nix
@@ -75,7 +75,7 @@ Public Class DynamicForm
                 If Not String.IsNullOrEmpty(sCurrentRecordID) Then
                     ' Dynamische Formularfelder abfüllen
                     sSQL = msGetPKClause(oInfo, sPKField, sTableName, sCurrentRecordID, sErr)
-                    rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, sSQL, , , wfEnumDataSources.wfDataSourceData)
+                    rsTemp = grsGetDBRecordset(oInfo.oClientInfo, "*", sTableName, sSQL, , , wfEnumDataSources.wfDataSourceData)
                     If rsTemp.EOF = False Then
                         For Each oField In rsTemp.Fields
                             oInfo.oCMSInfos.Prop("TempDynForm_" & oField.Name) = oField.sValue
@@ -86,7 +86,7 @@ Public Class DynamicForm
                 Else
                     If Not String.IsNullOrEmpty(sTableName) Then
                         'Initial leer
-                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "0=1", , , wfEnumDataSources.wfDataSourceData)
+                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, "*", sTableName, "0=1", , , wfEnumDataSources.wfDataSourceData)
                         For Each oField In rsTemp.Fields
                             oInfo.oCMSInfos.Prop("TempDynForm_" & oField.Name) = String.Empty
                             oInfo.oCMSInfos.Prop("TempDynForm_" & lSiteTypeID & "_" & oField.Name) = String.Empty
@@ -214,7 +214,7 @@ Err_Handler:
             oInfo.lCurrentSiteTypeID = lConfLayoutID
 
             'Konfiguration des Seitentypen abrufen
-            rsConfig = grsGetDBRecordset(oInfo.oClientInfo, , "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lConfLayoutID, , , wfEnumDataSources.wfDataSourceData)
+            rsConfig = grsGetDBRecordset(oInfo.oClientInfo, "*", "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lConfLayoutID, , , wfEnumDataSources.wfDataSourceData)
             If rsConfig.EOF = True Then
                 'Keine Konfiguration vorhanden
                 Return True
@@ -300,7 +300,7 @@ Err_Handler:
                     'Standardweg
                     sPkClause = msGetPKClause(oInfo, sPKField, sTableName, sCurrentRecordID, sErrText)
                 End If
-                rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, sPkClause, , , wfEnumDataSources.wfDataSourceData)
+                rsTemp = grsGetDBRecordset(oInfo.oClientInfo, "*", sTableName, sPkClause, , , wfEnumDataSources.wfDataSourceData)
                 ' Dynamische Formularfelder abfüllen
                 If rsTemp.EOF = False Then
                     For Each oField In rsTemp.Fields
@@ -317,7 +317,7 @@ Err_Handler:
                 Else
                     If Not String.IsNullOrEmpty(sTableName) Then
                         'Initial leer
-                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "0=1", , , wfEnumDataSources.wfDataSourceData)
+                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, "*", sTableName, "0=1", , , wfEnumDataSources.wfDataSourceData)
                         For Each oField In rsTemp.Fields
                             If sPKField = oField.Name Then
                                 gbStatusSetValue(oInfo, lPKStatusID, "")
@@ -358,7 +358,7 @@ Err_Handler:
                 'Leere Auswahl - Eingaben zurücksetzen
                 If Not String.IsNullOrEmpty(sTableName) Then
                     'Initial leer
-                    rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "0=1", , , wfEnumDataSources.wfDataSourceData)
+                    rsTemp = grsGetDBRecordset(oInfo.oClientInfo, "*", sTableName, "0=1", , , wfEnumDataSources.wfDataSourceData)
                     For Each oField In rsTemp.Fields
                         If sPKField = oField.Name Then
                             gbStatusSetValue(oInfo, lPKStatusID, "")
@@ -378,7 +378,7 @@ Err_Handler:
                 oChangeDO.Prop("Config_PKField") = sPKField
                 oChangeDO.Prop("Config_RecordID") = sCurrentDynFormStatus
                 oChangeDO.Prop("Config_PKFromRecordID") = bNewEntry
-                gbStatusSetValue(oInfo, lTempStatusID, gsXml(oChangeDO))
+                gbStatusSetValue(oInfo, lTempStatusID, DynamicObjectTools.gsXml(oChangeDO))
 
             End If
 
@@ -495,7 +495,7 @@ Err_Handler:
                         Next
                         If cItems.Count > 0 Then
 
-                            gbCollectionSort(cItems, "Key", wfEnumCollectionSortType.ctIntegerValue, wfEnumCollectionSortDirection.csAsc)
+                            gbCollectionSort(cItems, "Key", wfEnumCollectionSortType.IntSort, wfEnumCollectionSortDirection.Ascending)
                             For lFoundID = 0 To cItems.Count - 1
                                 sErrText = sErrText & ", " & CType(cItems.Item(lFoundID), dorrador.Sys.Tools.DynamicObject).sProp("Text", "")
                             Next
@@ -563,15 +563,15 @@ Err_Handler:
                         End If
 
                         'Insert
-                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "1=2", , , wfEnumDataSources.wfDataSourceData)
-                        gbBuildInsertExpression(oInfo.oClientInfo, oChangeDO, rsTemp, , sFieldList, sResultText)
+                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, "*", sTableName, "1=2", , , wfEnumDataSources.wfDataSourceData)
+                        DynamicObjectTools.gbBuildInsertExpression(oInfo.oClientInfo, oChangeDO, rsTemp, "", sFieldList, sResultText)
                         sTargetSQL = "INSERT " & sTableName & "(" & sFieldList & ") VALUES (" & sResultText & ")"
                         glDBExecute(oInfo.oClientInfo, sTargetSQL)
                     Else
                         'Datensatz updaten
                         sPkClause = msGetPKClause(oInfo, sPKField, sTableName, sCurrentDynFormStatus, sErrText)
-                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, sPkClause, , , wfEnumDataSources.wfDataSourceData)
-                        gbBuildUpdateExpression(oInfo.oClientInfo, oChangeDO, rsTemp, sCurrentDynFormStatus, sResultText)
+                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, "*", sTableName, sPkClause, , , wfEnumDataSources.wfDataSourceData)
+                        DynamicObjectTools.gbBuildUpdateExpression(oInfo.oClientInfo, oChangeDO, rsTemp, sCurrentDynFormStatus, sResultText)
                         If Not String.IsNullOrEmpty(sResultText) Then
                             glDBUpdate(oInfo.oClientInfo, sTableName, sResultText, sPkClause)
 
@@ -602,7 +602,7 @@ Err_Handler:
                 'Rücksetzen, falls Auswertung in Datenbank gespeichert
                 If bClearAfterSubmit = True Then
                     If sTableName.Length > 0 Then
-                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, , sTableName, "0=1", , , wfEnumDataSources.wfDataSourceData)
+                        rsTemp = grsGetDBRecordset(oInfo.oClientInfo, "*", sTableName, "0=1", , , wfEnumDataSources.wfDataSourceData)
                         ' Dynamische Datenfeld-Properties entfernen
                         For Each oField In rsTemp.Fields
                             oInfo.oCMSInfos.gbRemoveProperty("TempDynForm_" & oField.Name)
@@ -720,7 +720,7 @@ Err_Handler:
         oInfo.bNoFormTag = True
         sMessageText = oFcn.gsGetCMSDirekt(oInfo, lMailSiteID, lMailSiteGroupID, True)
         oInfo.bNoFormTag = False
-        If gbSaveMail(oInfo.oClientInfo, lMailID, lErrUserparams, sShopOwner, sTo, , , sSubjectText, sMessageText, 0, True) = False Then
+        If gbSaveMail(oInfo.oClientInfo, lMailID, lErrUserparams, sShopOwner, sTo, "", "", sSubjectText, sMessageText, 0, True) = False Then
 
             Return False
 

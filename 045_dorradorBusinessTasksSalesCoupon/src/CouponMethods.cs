@@ -71,7 +71,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 
 			if (lCouponID == 0)
 			{
-				oClientInfo.oErrors.bAdd(Main.Dictionary.gsTranslate(oClientInfo, (string) ("Kein Gutschein angegeben.")));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, (string) ("Kein Gutschein angegeben.")));
 				return 0;
 			}
 
@@ -101,7 +101,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 				// a StartNumber of 10000 is rejected instead of widening the code.
 				if (lStartNumber > DataTypeFunctions.glCInt(new string('9', lLen)))
 				{
-					oClientInfo.oErrors.bAdd(Main.Dictionary.gsTranslate(oClientInfo, (string) ("Die laufende Nummer überschreitet die Format-Angabe.")));
+					oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, (string) ("Die laufende Nummer überschreitet die Format-Angabe.")));
 					return 0;
 				}
 
@@ -199,7 +199,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			}; 
 
 			//wenn keine mehr gefunden wurde -> Fehler
-			oClientInfo.oErrors.bAdd(Main.Dictionary.gsTranslate(oClientInfo, (string) ("Es konnte keine neue eindeutige Nummer mit diesem Format erzeugt werden.")));
+			oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, (string) ("Es konnte keine neue eindeutige Nummer mit diesem Format erzeugt werden.")));
 			// All 100 attempts gave codes that are already in use. The caller gets 0, the same
 			// value that marks every other failure here.
 			return 0;

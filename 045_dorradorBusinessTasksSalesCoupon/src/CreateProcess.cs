@@ -41,13 +41,13 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			
 			if( lCouponID == 0 )
 			{
-				oClientInfo.oErrors.bAdd(Main.Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie einen Gutschein an."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie einen Gutschein an."));
 				return false;
 			}
 
 			if (iItemCount < 1)
 			{
-				oClientInfo.oErrors.bAdd(Main.Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie eine Anzahl an."));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie eine Anzahl an."));
 				return false;
 			}
 

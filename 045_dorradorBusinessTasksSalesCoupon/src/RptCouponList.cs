@@ -22,9 +22,9 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			// The voucher name is appended to the caption only when a voucher ID is given.
 			if (lCouponID != 0)
 			{
-				sCoupon = " " + EntityFunctions.gsGetEntityDesc(oClientInfo, "Coupons", lCouponID, 1);
+				sCoupon = " " + Entities.gsGetEntityDesc(oClientInfo, "Coupons", lCouponID, 1);
 			};
-			return DictionaryFunctions.gsTranslate(oClientInfo, "Nummernliste") + sCoupon;
+			return Dictionary.gsTranslate(oClientInfo, "Nummernliste") + sCoupon;
 		}
 
 		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 				// The second description line prompts for a voucher only while none is chosen;
 				// otherwise it stays empty.
 				if ((XmlFunctions.gsGetXMLText(sParams, "txtCouponID", "")).bIsNullOrEmpty())
-					return DictionaryFunctions.gsTranslate(oClientInfo, "Bitte wählen Sie einen Gutschein aus!");
+					return Dictionary.gsTranslate(oClientInfo, "Bitte wählen Sie einen Gutschein aus!");
 			}
 
 			return "";
@@ -58,13 +58,13 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			string sTableList;
 			string sClause;
 			string sSort;
-			int lPageSize = SettingsFunctions.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReport);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 
 			// The used flag is turned into translated yes and no text in the query itself, so the
 			// column arrives ready to display.
 			sFieldList = "NumberID AS EntityCouponNumbers, CouponNumber, CreationDate, CASE CouponUsed WHEN 0 THEN " +
-				DataTools.gsStr2Sql(DictionaryFunctions.gsTranslate(oClientInfo, "Nein")) + " ELSE " +
-				DataTools.gsStr2Sql(DictionaryFunctions.gsTranslate(oClientInfo, "Ja")) + " END AS WasUsed";
+				DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "Nein")) + " ELSE " +
+				DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "Ja")) + " END AS WasUsed";
 			sTableList = "tdCouponNumbers ";
 			sClause = msGetClause(oClientInfo, sParams);
 			sSort = " CouponNumber";
@@ -90,7 +90,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			int lPageCount = DataMethods.glGetDBCount(oClientInfo, "tdCouponNumbers", msGetClause(oClientInfo, sParams));
 			if (lPageCount > 0)
 			{
-				int lPageSize = SettingsFunctions.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReport);
+				int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 				// Rounds up: 45 numbers with a page size of 20 give (44 / 20) + 1 = 3 pages. A
 				// count of zero skips this and reports no pages.
 				lPageCount = (lPageCount - 1) / lPageSize + 1;

@@ -6,6 +6,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
 	using dorrador.Sys.Main;
 	using dorrador.Sys.Data;
+	using Extensions = dorrador.Sys.Data.Extensions;
 	using dorrador.Sys.Tools;
 	using dorrador.Sys.Xml;
 	using dorrador.Sys.Document;
@@ -1022,7 +1023,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 						// whole result is empty rather than a partial <DOC>.
 						if (!SysEvents.gbRaiseAfterEventObject(oClientInfo, "PlaceHolders", "SetCustomPlaceholders2", string.Empty, CustomPlaceholder, ref errInfCustomContact))
 						{
-							oClientInfo.oErrors.bAdd(0, errInfCustomContact, "", wfEnumErrorTypes.wfErrorTypeError, 0);
+							oClientInfo.oErrors.bAdd(0, errInfCustomContact, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 							return "";
 						}
 
@@ -1407,7 +1408,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
 			// A user name stored in the session cache takes precedence over the current user for
 			// the user placeholders.
-			user = oClientInfo.oSessionCache.gsGetValue("Placeholder", "Replace", "UserName");
+			user = oClientInfo.oSessionCache.gsGetValue("Placeholder", "Replace", "UserName", "");
 			if (user.bIsNullOrEmpty()) user = oClientInfo.oClientProperties.sCurrentUser;
 
 
@@ -1660,7 +1661,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			}
 			else if (lPlaceholderType == 4)
 			{
-				sValue = oClientInfo.oSessionCache.gsGetValue("Placeholder", "Replace", sPlaceholder);
+				sValue = oClientInfo.oSessionCache.gsGetValue("Placeholder", "Replace", sPlaceholder, "");
 			}
 			else if (lPlaceholderType == -1)
 			{
@@ -1675,7 +1676,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 				CustomPlaceholder.set_Prop("NewText", oClientInfo.oSessionCache.gsGetValue("Placeholder", "Replace", sPlaceholder, ""));
 				if (!SysEvents.gbRaiseAfterEventObject(oClientInfo, "PlaceHolders", "SetCustomPlaceholders", string.Empty, CustomPlaceholder, ref errInf))
 				{
-					oClientInfo.oErrors.bAdd(0, errInf, "", wfEnumErrorTypes.wfErrorTypeError, 0);
+					oClientInfo.oErrors.bAdd(0, errInf, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 					return "";
 				}
 

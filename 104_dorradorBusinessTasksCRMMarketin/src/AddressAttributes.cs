@@ -4,6 +4,7 @@ using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
+using static dorrador.Sys.Tools.BooleanFunctions;
 using static dorrador.Sys.Data.Extensions;
 using static dorrador.Sys.Data.DataTools;
 

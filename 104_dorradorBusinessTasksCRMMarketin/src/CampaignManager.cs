@@ -3,6 +3,7 @@ using System;
 using static dorrador.Sys.Data.DataTools;
 using System.Collections.Generic;
 using static dorrador.Sys.Data.Extensions;
+using static dorrador.Sys.Tools.BooleanFunctions;
 using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 

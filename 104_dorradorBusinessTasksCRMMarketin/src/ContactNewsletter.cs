@@ -1,9 +1,11 @@
 using dorrador.Sys.Xml;
 using dorrador.Sys.Data;
+using Extensions = dorrador.Sys.Data.Extensions;
 using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
+using static dorrador.Sys.Tools.BooleanFunctions;
 using static dorrador.Sys.Data.Extensions;
 using static dorrador.Sys.Data.DataTools;
 

@@ -2,6 +2,7 @@ using System;
 using dorrador;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
+using Extensions = dorrador.Sys.Data.Extensions;
 using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Xml;

@@ -19,8 +19,8 @@ Partial Public Class Planning
                          oClientinfo As ClientInfo, _
                          Optional ByVal bShort As Boolean = False, _
                          Optional ByVal sMode As String = "", _
-                         Optional ByVal dtStartDate As Date = System.DateTime.MinValue, _
-                         Optional ByVal dtEndDate As Date = System.DateTime.MinValue, _
+                         Optional ByVal dtStartDate As Date = Nothing, _
+                         Optional ByVal dtEndDate As Date = Nothing, _
                          Optional ByVal lInterval As ToolFunctions.wfEnumViewInterval = ToolFunctions.wfEnumViewInterval.day, _
                          Optional ByVal sAddPlanIDs As String = "" _
                        ) As String
@@ -527,8 +527,8 @@ Partial Public Class Planning
                                    oClientinfo As ClientInfo, _
                                    Optional ByVal bShort As Boolean = False, _
                                    Optional ByVal sMode As String = "", _
-                                   Optional ByVal dtStartDate As Date = System.DateTime.MinValue, _
-                                   Optional ByVal dtEndDate As Date = System.DateTime.MinValue, _
+                                   Optional ByVal dtStartDate As Date = Nothing, _
+                                   Optional ByVal dtEndDate As Date = Nothing, _
                                    Optional ByVal lInterval As ToolFunctions.wfEnumViewInterval = ToolFunctions.wfEnumViewInterval.day, _
                                    Optional ByVal sAddPlanIDs As String = "" _
                                    ) As String

@@ -260,7 +260,7 @@ Public Class ResourceGroup
         Optional ByVal bShort As Boolean = False, Optional ByVal sMode As String = "", _
         Optional ByVal dtStartDate As Date = #12:00:00 AM#, _
         Optional ByVal dtEndDate As Date = #12:00:00 AM#, _
-        Optional ByVal lInterval As wfEnumViewInterval = wfEnumViewInterval.day) As String
+        Optional ByVal lInterval As ToolFunctions.wfEnumViewInterval = ToolFunctions.wfEnumViewInterval.day) As String
     Get
       Dim oOpenPlanning As New Planning
       Dim dtLoopDate As Date
@@ -308,7 +308,7 @@ Public Class ResourceGroup
       lMonthBefore = 0
       Do While (dtLoopDate.Date <= dtEndDate.Date)
         Select Case lInterval
-          Case wfEnumViewInterval.day
+          Case ToolFunctions.wfEnumViewInterval.day
             ' The first month's span covers only the days from the start date onwards. For
             ' example, starting on the 20th of a 31-day month gives COLSPAN=12. Later months
             ' span all their days. Only the day interval emits month cells.
@@ -319,8 +319,8 @@ Public Class ResourceGroup
               oFastString.bAppend("</TD>")
               lMonthBefore = dtLoopDate.Month
             End If
-          Case wfEnumViewInterval.week
-          Case wfEnumViewInterval.month
+          Case ToolFunctions.wfEnumViewInterval.week
+          Case ToolFunctions.wfEnumViewInterval.month
         End Select
         dtLoopDate = mdtIncDate(dtLoopDate, lInterval)
       Loop
@@ -338,17 +338,17 @@ Public Class ResourceGroup
       oFastString.bAppend("</TD>")
       Do While (dtLoopDate.Date <= dtEndDate.Date)
         Select Case lInterval
-          Case wfEnumViewInterval.day
+          Case ToolFunctions.wfEnumViewInterval.day
             oFastString.bAppend("<TD BGCOLOR=white id='tdDayID_" & dtLoopDate.ToString & "' name='tdDayID_" & dtLoopDate.ToString & "' ")
             ' Pads the day number to two digits, e.g. 5 becomes 05.
             oFastString.bAppend(" >" & IIf(Len(gsCStr(dtLoopDate.Day)) = 1, "0" & gsCStr(dtLoopDate.Day), gsCStr(dtLoopDate.Day)))
             oFastString.bAppend("</TD>")
-          Case wfEnumViewInterval.week
+          Case ToolFunctions.wfEnumViewInterval.week
             oFastString.bAppend("<TD BGCOLOR=white id='tdDayID_" & dtLoopDate.ToString & "' name='tdDayID_" & dtLoopDate.ToString & "' ")
             oFastString.bAppend(" style='height:" & sMaxTH & ";width:" & sMinTH & "'")
             oFastString.bAppend(" >" & IIf(bShort, "", gsTranslate(oClientinfo, "KW") & "&nbsp;") & IIf(Len(gsCStr(glDateToWeek(dtLoopDate))) = 1, "0" & gsCStr(glDateToWeek(dtLoopDate)), gsCStr(glDateToWeek(dtLoopDate))))
             oFastString.bAppend("</TD>")
-          Case wfEnumViewInterval.month
+          Case ToolFunctions.wfEnumViewInterval.month
             oFastString.bAppend("<TD BGCOLOR=white id='tdDayID_" & dtLoopDate.ToString & "' name='tdDayID_" & dtLoopDate.ToString & "' ")
             oFastString.bAppend(" style='height:" & sMaxTH & ";width:" & sMinTH & "'")
             oFastString.bAppend(" >")
@@ -373,7 +373,7 @@ Public Class ResourceGroup
         ' Weekend display mode makes sDayColor mark weekend days in this row.
         oDay.DisplayMode = "Weekend"
         oFastString.bAppend("<TD BGCOLOR=" & oDay.sDayColor(oClientinfo) & " id='tdMonthDesc_" & dtLoopDate.ToString & "' name='tdMonthDesc_" & dtLoopDate.ToString & "'>")
-        If lInterval = wfEnumViewInterval.day Then
+        If lInterval = ToolFunctions.wfEnumViewInterval.day Then
           oFastString.bAppend(gsGetDayDesc(oClientinfo, 0, True, dtLoopDate))
         End If
         oFastString.bAppend("</TD>")
@@ -505,15 +505,15 @@ Public Class ResourceGroup
   ''' Steps one interval forward. day adds 1 day, week adds 7 days, month adds 1 month and year
   ''' adds 1 year.
   ''' </summary>
-  Private Function mdtIncDate(ByVal dt As Date, Optional ByVal lInterval As wfEnumViewInterval = wfEnumViewInterval.day) As Date
+  Private Function mdtIncDate(ByVal dt As Date, Optional ByVal lInterval As ToolFunctions.wfEnumViewInterval = ToolFunctions.wfEnumViewInterval.day) As Date
     Select Case lInterval
-      Case wfEnumViewInterval.day
+      Case ToolFunctions.wfEnumViewInterval.day
         mdtIncDate = DateAdd("d", 1, dt)
-      Case wfEnumViewInterval.week
+      Case ToolFunctions.wfEnumViewInterval.week
         mdtIncDate = DateAdd("d", 7, dt)
-      Case wfEnumViewInterval.month
+      Case ToolFunctions.wfEnumViewInterval.month
         mdtIncDate = DateAdd("m", 1, dt)
-      Case wfEnumViewInterval.year
+      Case ToolFunctions.wfEnumViewInterval.year
         mdtIncDate = DateAdd("yyyy", 1, dt)
     End Select
 

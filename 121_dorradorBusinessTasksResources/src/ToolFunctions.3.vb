@@ -13,7 +13,7 @@ Imports dorrador.Sys.Tools.BasicFunctions
 Imports dorrador.Sys.Data.DataTools
 
 
-Partial Public Module ToolFunctions
+Partial Public Class ToolFunctions
 
     ''' <summary>
     ''' Keeps tsTaskUserCategories in step with the user's tasks. With no sCategoriesAll it only
@@ -21,7 +21,7 @@ Partial Public Module ToolFunctions
     ''' any. With sCategoriesAll it replaces the user's whole list. An empty sUserInitials means the
     ''' current user.
     ''' </summary>
-    Public Function gbUpdateUserTaskCategories(ByVal oClientInfo As ClientInfo, Optional ByVal lTaskID As Integer = 0, Optional ByVal sCategoriesAll As String = "", Optional ByVal sUserInitials As String = "") As Boolean
+    Public Shared Function gbUpdateUserTaskCategories(ByVal oClientInfo As ClientInfo, Optional ByVal lTaskID As Integer = 0, Optional ByVal sCategoriesAll As String = "", Optional ByVal sUserInitials As String = "") As Boolean
         Dim sCategories() As String
         Dim oRs As Recordset
         Dim sCategory As String
@@ -87,7 +87,7 @@ Partial Public Module ToolFunctions
     ''' present, the user's planned entries in that range that were not touched are deleted. Entries
     ''' are written one by one, so an exception part way leaves the earlier ones saved.
     ''' </summary>
-    Public Function gbImportEntryXML(ByVal oClientInfo As ClientInfo, ByVal oXML As XmlDocument) As Boolean
+    Public Shared Function gbImportEntryXML(ByVal oClientInfo As ClientInfo, ByVal oXML As XmlDocument) As Boolean
 
         Dim oNode As XmlNode
         Dim oRootNode As XmlNode
@@ -351,4 +351,4 @@ Partial Public Module ToolFunctions
         End Try
     End Function
 
-End Module
+End Class

@@ -1,5 +1,6 @@
 using System;
 using dorrador.Sys.Data;
+using Extensions = dorrador.Sys.Data.Extensions;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
@@ -352,7 +353,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 
                 Recordset oRec = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrders", "OrderID=" + lOrderID.ToString(),
-                                                               "", "", DataSourceConstants.clngDataAccess_Default);
+                                                               "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (oRec.EOF)
                     return false;
 
@@ -380,7 +381,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                          * Weitere Adressen
                          ***********************************************************************************************/
                         oRec = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderAddresses", "OrderID=" + lOrderID.ToString(),
-                                                             "", "", DataSourceConstants.clngDataAccess_Default);
+                                                             "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         if (!oRec.EOF)
                         {
@@ -398,7 +399,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         * Attribute
                         ***********************************************************************************************/
                         oRec = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", "EntityID=3000 AND RecordID=" + lOrderID.ToString(),
-                                                             "", "", DataSourceConstants.clngDataAccess_Default);
+                                                             "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         if (!oRec.EOF)
                         {
@@ -424,7 +425,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             sFilterExpression = sFilterExpression.gsClauseAnd("OrderPosID=" + oLoadOptions.lOrderPosID.ToString());
 
                         oRec = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderPos", sFilterExpression,
-                                                        "", "PosIndex", DataSourceConstants.clngDataAccess_Default);
+                                                        "", "PosIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
                         while (!oRec.EOF) 
@@ -452,7 +453,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                          * Steuern
                          ***********************************************************************************************/
                         oRec = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderTaxes", "OrderID=" + lOrderID.ToString(),
-                                                             "", "", DataSourceConstants.clngDataAccess_Default);
+                                                             "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
                         while (!oRec.EOF)
@@ -475,7 +476,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                          * Zahlungen
                          ***********************************************************************************************/
                         oRec = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderPayments", "OrderID=" + lOrderID.ToString(),
-                                                             "", "", DataSourceConstants.clngDataAccess_Default);
+                                                             "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         while (!oRec.EOF)
                         {
@@ -546,7 +547,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             mbClear();
 
             string sXmlOrder = DataMethods.gsGetDBValue(oClientInfo, "OrderXML", "tdSalesOrderVersions", "VersionID=" + lVersionID.ToString(),
-                                            "", DataSourceConstants.clngDataAccess_Default);
+                                            "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
             if (Extensions.bIsNullOrEmpty(sXmlOrder))
@@ -572,7 +573,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                                                                         "IsOffer,PaymentConditions,StateOutput," +
                                                                                         "OrderPriceList,OrderDiscountList",
                                                                         "tdSalesOrderTypes", "OrderType=" + lOrderType.ToString(),
-                                                                        "", "", DataSourceConstants.clngDataAccess_Default);
+                                                                        "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (!oRec.EOF)
             {
@@ -649,7 +650,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 //Erstmal kundenspezifische Texte prüfen
                 sText = DataMethods.gsGetDBValue(oClientInfo, "HeaderText", "tdCustomerOrderTexts", sWhere,
-                                                "", DataSourceConstants.clngDataAccess_Default);
+                                                "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 oMember.set_Prop("HeaderText", sText);
 
@@ -659,7 +660,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 
                 sText = DataMethods.gsGetDBValue(oClientInfo, "FooterText", "tdCustomerOrderTexts", sWhere,
-                                "", DataSourceConstants.clngDataAccess_Default);
+                                "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 oMember.set_Prop("FooterText", sText);
 
@@ -679,16 +680,16 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (!bHasHeaderText)
             {
                 lTextID = DataMethods.glGetDBValue(oClientInfo, "HeaderText", "tdOrderTextDefaults", sWhere, 0,
-                                                    DataSourceConstants.clngDataAccess_Default);
+                                                    PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lTextID != 0)
                 {
                     //Falls vorhanden, den Text in der gewünschten Sprache holen
                     sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderTextLanguages", "TextID=" + lTextID.ToString() + 
-                                                    " AND Language=" + sLanguage.gs2Sql(), "", DataSourceConstants.clngDataAccess_Default);
+                                                    " AND Language=" + sLanguage.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (sText.bIsNullOrEmpty())
-                        sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderTexts", "TextID=" + lTextID.ToString(), "", DataSourceConstants.clngDataAccess_Default);
+                        sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderTexts", "TextID=" + lTextID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     bHasHeaderText = true;
                 }
@@ -701,15 +702,15 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (!bHasHeaderText)
             {
                 lTextID = DataMethods.glGetDBValue(oClientInfo, "HeaderText", "tdOrderTextDefaults", sWhere, 0,
-                                                    DataSourceConstants.clngDataAccess_Default);
+                                                    PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lTextID != 0)
                 {
                     //Falls vorhanden, den Text in der gewünschten Sprache holen
                     sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderTextLanguages", "TextID=" + lTextID.ToString() + 
-                                                    " AND Language=" + sLanguage.gs2Sql(), "", DataSourceConstants.clngDataAccess_Default);
+                                                    " AND Language=" + sLanguage.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (sText.bIsNullOrEmpty())
-                        sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderTexts", "TextID=" + lTextID.ToString(), "", DataSourceConstants.clngDataAccess_Default);
+                        sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderTexts", "TextID=" + lTextID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     bHasHeaderText = true;
                 }
@@ -723,16 +724,16 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (!bHasFooterText)
             {
                 lTextID = DataMethods.glGetDBValue(oClientInfo, "FooterText", "tdOrderTextDefaults", sWhere, 0,
-                                                    DataSourceConstants.clngDataAccess_Default);
+                                                    PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lTextID != 0)
                 {
                     //Falls vorhanden, den Text in der gewünschten Sprache holen
                     sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderTextLanguages", "TextID=" + lTextID.ToString() + 
-                                                    " AND Language=" + sLanguage.gs2Sql(), "", DataSourceConstants.clngDataAccess_Default);
+                                                    " AND Language=" + sLanguage.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (sText.bIsNullOrEmpty())
-                        sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderTexts", "TextID=" + lTextID.ToString(), "", DataSourceConstants.clngDataAccess_Default);
+                        sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderTexts", "TextID=" + lTextID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     bHasFooterText = true;
                 }
@@ -744,15 +745,15 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (!bHasFooterText)
             {
                 lTextID = DataMethods.glGetDBValue(oClientInfo, "FooterText", "tdOrderTextDefaults", sWhere, 0,
-                                                    DataSourceConstants.clngDataAccess_Default);
+                                                    PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lTextID != 0)
                 {
                     //Falls vorhanden, den Text in der gewünschten Sprache holen
                     sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderTextLanguages", "TextID=" + lTextID.ToString() + 
-                                                    " AND Language=" + sLanguage.gs2Sql(), "", DataSourceConstants.clngDataAccess_Default);
+                                                    " AND Language=" + sLanguage.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (sText.bIsNullOrEmpty())
-                        sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderTexts", "TextID=" + lTextID.ToString(), "", DataSourceConstants.clngDataAccess_Default);
+                        sText = DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderTexts", "TextID=" + lTextID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     bHasHeaderText = true;
                 }

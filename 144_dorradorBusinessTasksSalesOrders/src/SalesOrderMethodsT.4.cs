@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   dynamicObject.set_Prop("SessionID", oSalesOrder.oMember.get_lProp("StockSessionID"));
                   // The division comes either from the current session or from the order,
                   // depending on the general property.
-                  if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UseSessionDivision", 0))
+                  if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UseSessionDivision", false))
                       dynamicObject.set_Prop("DivisionNr", oClientInfo.oClientProperties.lDivisionNr);
                   else
                       dynamicObject.set_Prop("DivisionNr", oSalesOrder.oMember.get_lProp("DivisionNr"));
@@ -101,7 +101,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                       dynamicObject.set_Prop("SourceWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
                       dynamicObject.set_Prop("TargetWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
                   }
-                  if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UseDeliveryDate", 0))
+                  if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UseDeliveryDate", false))
                       dynamicObject.set_Prop("MovementDate", oSalesPos.oMember.get_dtProp("DeliveryDate"));
                   // A consumption quantity overrides the sales quantity and unit. A single variant
                   // is kept in step so that its quantity matches the booked quantity.

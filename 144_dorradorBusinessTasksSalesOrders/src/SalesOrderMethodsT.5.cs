@@ -106,7 +106,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                         oStockPos.oProperties.set_Prop("PosID", oPosComb.oMember.get_lProp("StockPosID", 0));
                         oStockPos.oProperties.set_Prop("SessionID", oSalesOrder.oMember.get_lProp("StockSessionID", 0));
-                        if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UseSessionDivision", 0))
+                        if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UseSessionDivision", false))
                             oStockPos.oProperties.set_Prop("DivisionNr", oClientInfo.oClientProperties.lDivisionNr);
                         else
                             oStockPos.oProperties.set_Prop("DivisionNr", oSalesOrder.oMember.get_lProp("DivisionNr", 0));
@@ -137,12 +137,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             oStockPos.oProperties.set_Prop("SourceWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse", 0));
                             oStockPos.oProperties.set_Prop("TargetWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse", 0));
                         }
-                        else if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UsePosWarehouseOnComb", 0))
+                        else if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UsePosWarehouseOnComb", false))
                         {
                             oStockPos.oProperties.set_Prop("SourceWarehouseID", oSalesPos.oMember.get_lProp("WarehouseID", 0));
                             oStockPos.oProperties.set_Prop("TargetWarehouseID", oSalesPos.oMember.get_lProp("WarehouseID", 0));
                         }
-                        if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UseDeliveryDate", 0))
+                        if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UseDeliveryDate", false))
                             oStockPos.oProperties.set_Prop("MovementDate", oSalesPos.oMember.get_dtProp("DeliveryDate", new DateTime(0)));
 
                         if (oPosComb.oMember.get_cProp("ConsumptionQuantity", decimal.Zero) != decimal.Zero)

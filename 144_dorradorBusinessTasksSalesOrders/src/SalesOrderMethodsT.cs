@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 
 using dorrador.Sys.Data;
+using Extensions = dorrador.Sys.Data.Extensions;
 using dorrador.Sys.Main;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
@@ -42,7 +43,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         /// <returns>
         /// OrderID or 0 for failure.
         /// </returns>
-        public static int glSaveSalesOrder(ClientInfo oClientInfo, SalesOrder oSalesOrder, bool bFinal)
+        public static int glSaveSalesOrder(ClientInfo oClientInfo, SalesOrder oSalesOrder, bool bFinal = false)
         {
             int glSaveSalesOrderRet = default;
             try

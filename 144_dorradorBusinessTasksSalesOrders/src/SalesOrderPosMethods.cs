@@ -452,7 +452,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         oPos.oMember.set_Prop("WarehouseID", DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", SQLTmp, 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
                 }
 
-                if (Main.GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "Sales_SetMainProductPicToPos", 0))
+                if (Main.GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "Sales_SetMainProductPicToPos", false))
                 {
                     int lDocID = 0;
 
@@ -595,7 +595,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 // When the option is on, prices come from the invoice recipient. If it has none,
                 // the customer is used.
-                if (Main.GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "Sales_PricesFromInvoiceTo", 0))
+                if (Main.GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "Sales_PricesFromInvoiceTo", false))
                     lCustomerID = oSalesOrder.oMember.get_lProp("InvoiceTo", 0);
 
                 if (lCustomerID == 0)
@@ -1497,7 +1497,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 if (!rsCombination.EOF)
                 {
                     oSalesPosComb = new SalesOrderPosComb();
-                    oSalesPosComb.oMember.gbInit(rsCombination);
+                    DynamicObjectTools.gbInit(oSalesPosComb.oMember, rsCombination);
 
                     if (oSalesPosComb.oMember.get_sProp("Name1", "").bIsNullOrEmpty())
                         oSalesPosComb.oMember.set_Prop("Name1", rsCombination.get_Fields("Matchcode").sValue);
@@ -1590,7 +1590,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         else
                             sWhere += " AND DivisionNr=0";
 
-                        if (Main.GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "Sales_NoSalesProductMainWarehouse", 0))
+                        if (Main.GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "Sales_NoSalesProductMainWarehouse", false))
                             oSalesPosComb.oMember.set_Prop("WarehouseID", 0);
                         else
                             oSalesPosComb.oMember.set_Prop("WarehouseID", DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", sWhere, 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
@@ -1655,7 +1655,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 if (!rsSub2.EOF)
                 {
                     oSalesPosComb = new SalesOrderPosComb();
-                    oSalesPosComb.oMember.gbInit(rsSub2);
+                    DynamicObjectTools.gbInit(oSalesPosComb.oMember, rsSub2);
 
                     if (oSalesPosComb.oMember.get_sProp("Name1", "").bIsNullOrEmpty())
                         oSalesPosComb.oMember.set_Prop("Name1", rsSub2.get_Fields("Matchcode").sValue);

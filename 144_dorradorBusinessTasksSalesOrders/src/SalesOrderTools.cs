@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using dorrador.Sys.Data;
+using Extensions = dorrador.Sys.Data.Extensions;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;

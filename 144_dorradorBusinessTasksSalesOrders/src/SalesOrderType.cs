@@ -237,5 +237,35 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                                     0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             return lOrderState;
         }
+
+        /// <summary>
+        /// Bits of StateOutput (sign aside): 1 order, 2 delivery note, 4 invoice
+        /// </summary>
+        public enum enumOrderStateOutput
+        {
+            FreeOrder = 1,
+            Delivery = 2,
+            Deliverynotes = 2,
+            Invoice = 4
+        }
+
+        /// <summary>
+        /// Fincancials: 0 none, above 0 open items; -3 old orders settled by a -4 change order
+        /// </summary>
+        public enum enFinancials
+        {
+            noFinancials = 0,
+            InvoicePayment = 1,
+            Credit = 2,
+            AltauftragAbrechnung = -4
+        }
+
+        /// <summary>
+        /// tdTransferAccounting.ItemType of an item handed to accounting
+        /// </summary>
+        public enum enLogSource
+        {
+            SalesOrder = 1
+        }
     } // public class SalesOrderType
 } // namespace dorrador.BusinessTasks.Sales.Orders

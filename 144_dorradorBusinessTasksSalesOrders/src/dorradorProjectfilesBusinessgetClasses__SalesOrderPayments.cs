@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         {
             string[] saFields = { "ConditionID", "CollectionType", "CashDiscountPercent1", "CashDiscountPercent2", "CashDiscountDuration1", "CashDiscountDuration2", "PaymentTarget" };
 
-            var oRS = DataMethods.grsGetDBRecordset(oClientInfo, saFields.Join(","), "tdPaymentConditions",
+            var oRS = DataMethods.grsGetDBRecordset(oClientInfo, string.Join(",", saFields), "tdPaymentConditions",
                                                     "ConditionID=" + lPaymentCondition);
 
             if (oRS.EOF)

@@ -2,6 +2,7 @@ using System;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
+using static dorrador.Sys.Tools.BooleanFunctions;
 using dorrador.BusinessTasks.Stock.StockMovement;
 using static dorrador.Sys.Tools.BasicFunctions;
 using static dorrador.Sys.Tools.StringFunctions;

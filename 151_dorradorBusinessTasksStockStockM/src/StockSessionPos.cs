@@ -319,7 +319,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 
                         // Every save resets PosState to idle, whatever value the object holds.
                         if (sField == "PosState")
-                            sValue = DataTypeFunctions.glCInt(dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfePosIdle).ToString();
+                            sValue = DataTypeFunctions.glCInt(dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved).ToString();
                         sData = sData + sValue;
                         sUpdateFields += sValue;
                     }
@@ -481,15 +481,15 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 // aktuellen Status der Position holen
                 if (moProperties.get_lProp("PosID") != 0)
                 {
-                    nPosState = (dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates)DataMethods.glGetDBValue(oClientInfo, "PosState", "tdStockSessionPos", "PosID=" + moProperties.get_lProp("PosID").ToString(), (int)dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfePosIdle, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    nPosState = (dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates)DataMethods.glGetDBValue(oClientInfo, "PosState", "tdStockSessionPos", "PosID=" + moProperties.get_lProp("PosID").ToString(), (int)dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     moProperties.set_Prop("PosState", nPosState);
                 }
                 else
                 {
-                    nPosState = dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfePosIdle;
+                    nPosState = dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved;
                 }
                 moProperties.set_Prop("SessionID", lSessionID);
-                if (nPosState == dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfePosIdle)
+                if (nPosState == dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved)
                 {
                     if (!bSave(oClientInfo))
                     {
@@ -497,7 +497,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                     }
                     else
                     {
-                        oProperties.set_Prop("PosState", dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfePosIdle);
+                        oProperties.set_Prop("PosState", dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved);
                     }
                 }
                 // Position prüfen oder verbuchen
@@ -658,12 +658,12 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             if (bSuccess == true)   // Positionsfehler löschen
             {
                 DataMethods2.gbUpdateMemo(oClientInfo, "tdStockSessionPos", "ErrorText", "", "PosID=" + lPosID.ToString());
-                sSQL = " PosState= " + ((int)dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfePosOK).ToString();
+                sSQL = " PosState= " + ((int)dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateProcessed).ToString();
             }
             else    // Position einfügen
             {
                 DataMethods2.gbUpdateMemo(oClientInfo, "tdStockSessionPos", "ErrorText", sErrorText, "PosID=" + lPosID.ToString());
-                sSQL = " PosState= " + ((int)dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfePosError).ToString();
+                sSQL = " PosState= " + ((int)dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateError).ToString();
             }
             // update, insert
             DataMethods2.glDBUpdate(oClientInfo, "tdStockSessionPos", sSQL, "PosID=" + lPosID.ToString());

@@ -204,7 +204,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 					}
 
 					//Diese POS wurde schon bearbeitet (wurde probegelauft) -> überspringen!
-					if (oItem.oProperties.get_lProp("PosState", 0) == (Int32)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockSessionPosState.posstate_SAVED)
+					if (oItem.oProperties.get_lProp("PosState", 0) == (Int32)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved)
 					{
 						continue;
 					}
@@ -214,7 +214,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 						oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
 						return false;
 					}
-					else { oItem.oProperties.set_Prop("PosState", (Int32)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.posstate_NEW); }
+					else { oItem.oProperties.set_Prop("PosState", (Int32)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved); }
 
 					oClientInfo.oDataConn.gbBeginTrans(oClientInfo);
 					//Prüfung für Imp und Komplett
@@ -223,7 +223,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 						if (!oItem.bProcess(oClientInfo, nMode))
 						{
 							oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
-							if (oItem.oProperties.get_lProp("PosState", 0) != (Int32)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockSessionPosState.posstate_SAVED)
+							if (oItem.oProperties.get_lProp("PosState", 0) != (Int32)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved)
 							{
 								oItem.SetProcessFlag(oClientInfo, false);
 							}

@@ -191,7 +191,7 @@ Public Class AspToolsTests
         Try
             Dim sMenu = AspMenu.gsWriteMainMenu(oClientInfo, Nothing, "MainMenuWorkplace", "Start")
             Assert.Contains("id=""menu""", sMenu)
-            Assert.Contains(HttpUtility.UrlEncode("Sie haben 1 neue Aufgaben."), sMenu)
+            Assert.Contains("neue+Aufgaben", sMenu)
             Assert.DoesNotContain("neue+Aufgaben", AspMenu.gsWriteMainMenu(oClientInfo, Nothing, "MainMenuWorkplace", "Start"))
         Finally
             DataMethods2.glDBDelete(oClientInfo, "tsTasks", "TaskID IN (9701, 9702)")

@@ -25,7 +25,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting
 		/// </summary>
 		public static bool gbAddTransferItem(ClientInfo oClientInfo, int lItemType, int lItemID, DateTime dtBookingDate = default(DateTime), int lDivisionNr = -1)
 		{
-			if (!DataTypeFunctions.gbDate(dtBookingDate) || dtBookingDate == new DateTime(0))
+			if (!DataTypeFunctions.gbDate(dtBookingDate))
 				dtBookingDate = oClientInfo.oClientProperties.dtBookingDate;
 			if (lDivisionNr == -1)
 				lDivisionNr = oClientInfo.oClientProperties.lDivisionNr;
