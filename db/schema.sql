@@ -1060,7 +1060,7 @@ CREATE TABLE IF NOT EXISTS tdMailFolderErrorLog (LogID integer PRIMARY KEY, Fold
 -- named by AssemblyName/ClassName), its layout and formats, the contents placed on it and the
 -- classes that render each content type; visitor rights and translations.
 -- ---------------------------------------------------------------------------------------------
-CREATE TABLE IF NOT EXISTS tdCMSSiteTypes (SiteTypeID integer PRIMARY KEY, SiteTypeName varchar(255), SiteTypeClassID integer NOT NULL DEFAULT 0,
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypes (SiteTypeID integer PRIMARY KEY, SiteTypeDesc varchar(255), SiteTypeClassID integer NOT NULL DEFAULT 0,
   AssemblyName varchar(255), ClassName varchar(255));
 CREATE TABLE IF NOT EXISTS tdCMSSiteGroups (SiteGroupID integer PRIMARY KEY, SiteGroupDesc varchar(255), SiteGroupTree varchar(255));
 CREATE TABLE IF NOT EXISTS tdCMSSites (SiteID integer PRIMARY KEY, SiteDesc varchar(255), MainSiteGroupID integer NOT NULL DEFAULT 0,
@@ -1096,7 +1096,7 @@ INSERT INTO tdCMSContentTypeClasses (ContentTypeClassID, AssemblyName, ClassName
   (2, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ImagePage'),
   (3, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.Breadcrumbs');
 INSERT INTO tdCMSContentTypes (ContentTypeID, ContentTypeName, ContentTypeClassID) VALUES (1, 'Text', 1), (2, 'Bild', 2), (3, 'Brotkrumen', 3);
-INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeName) VALUES (1, 'Inhaltsseite');
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc) VALUES (1, 'Inhaltsseite');
 INSERT INTO tdCMSFormats (FormatID, FormatName, Format) VALUES (1, 'Standard', 'class="cms"');
 INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (1, 'Seite', 1, '<DIV>[Content:1][Content:2]</DIV>');
 INSERT INTO tdCMSSiteGroups (SiteGroupID, SiteGroupDesc, SiteGroupTree) VALUES (1, 'Start', '1.'), (2, 'Produkte', '1.2.');
@@ -1114,7 +1114,7 @@ CREATE TABLE IF NOT EXISTS tdCRMEventParticipants (CRMEventID integer, CRMAddres
 CREATE TABLE IF NOT EXISTS tdCMSSiteTypeCRMEvents (SiteTypeID integer PRIMARY KEY, AddressStatusID integer NOT NULL DEFAULT 0,
   UseCurrentAccount smallint NOT NULL DEFAULT 0, TargetSiteGroupID integer NOT NULL DEFAULT 0, TargetSiteID integer NOT NULL DEFAULT 0,
   MailTargetCC varchar(255), MailSource varchar(255), MailSubject varchar(255), MailSiteID integer NOT NULL DEFAULT 0, MailSiteGroupID integer NOT NULL DEFAULT 0);
-INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeName, SiteTypeClassID, AssemblyName, ClassName) VALUES
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID, AssemblyName, ClassName) VALUES
   (2, 'Veranstaltung', 32, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInCRMEvent', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInCRMEvent.CRMEvent');
 INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (2, 'Anmeldung', 2, '<DIV>[Content:1]</DIV>');
 INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (3, 'Anmeldung', 1, 2, 2);
@@ -1124,7 +1124,7 @@ INSERT INTO tdCRMEvents (CRMEventID, CRMEventName, CRMEventCity) VALUES (1, 'Hau
 CREATE TABLE IF NOT EXISTS tdNewsletter (NewsletterID integer PRIMARY KEY, NewsletterName varchar(255), CMSEnabled smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdNewsletterReceivers (NewsletterID integer, AddressID integer, ContactID integer NOT NULL DEFAULT 0,
   PRIMARY KEY (NewsletterID, AddressID, ContactID));
-INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeName, SiteTypeClassID, AssemblyName, ClassName) VALUES
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID, AssemblyName, ClassName) VALUES
   (3, 'Newsletter', 12, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInNewsletter', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInNewsletter.Newsletter');
 INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (4, 'Newsletter', 1, 3, 2);
 INSERT INTO tdNewsletter (NewsletterID, NewsletterName, CMSEnabled) VALUES (1, 'Neuigkeiten', -1), (2, 'Intern', 0);
@@ -1141,13 +1141,41 @@ CREATE TABLE IF NOT EXISTS tdCMSSiteTypeBusinessSearch (SiteTypeID integer PRIMA
   UseSiteClauses smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCMSBusinessSearchResults (ResultID integer PRIMARY KEY, ClientID varchar(50), SiteTypeID integer,
   Description1 varchar(255), Description2 varchar(255), Category varchar(100), URL varchar(1000), CreationDate timestamp);
-INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeName, SiteTypeClassID, AssemblyName, ClassName) VALUES
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID, AssemblyName, ClassName) VALUES
   (4, 'Suche', 29, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInBusinessSearch', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInBusinessSearch.BusinessSearch');
 INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (3, 'Suche', 4, '<DIV><INPUT NAME="DataView_AllFields"></DIV>');
 INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (5, 'Suche', 1, 4, 3);
 INSERT INTO tdCMSSiteGroupSites (SiteGroupID, SiteID) VALUES (1, 1), (2, 2), (1, 3), (1, 4), (1, 5);
 INSERT INTO tdCMSSiteTypeBusinessSearch (SiteTypeID, TargetStatusID, Pages) VALUES
   (4, 900, '<Pages><Item><Search>-1</Search><RecordType>Sites</RecordType><OrderIndex>1</OrderIndex><SearchClause></SearchClause></Item></Pages>');
+-- 025 dynamic form: site type 5 (class 19) names the add-in; site 6 is its page (layout 4); a
+-- submitted form goes into the configured table (here contact requests, name and e-mail mandatory).
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypeDynamicForms (SiteTypeID integer PRIMARY KEY, PKStatusID integer NOT NULL DEFAULT 0, TableName varchar(100),
+  PKField varchar(100), PKFromRecordID smallint NOT NULL DEFAULT 0, TempStatusID integer NOT NULL DEFAULT 0, SaveAfterCheck smallint NOT NULL DEFAULT 0,
+  TargetSubmitSiteID integer NOT NULL DEFAULT 0, TargetSubmitSiteGroupID integer NOT NULL DEFAULT 0, FieldInfos text, MailTarget varchar(255),
+  MailSource varchar(255), MailSubject varchar(255), MailSiteID integer NOT NULL DEFAULT 0, MailSiteGroupID integer NOT NULL DEFAULT 0,
+  EventName varchar(100), TargetSubmitSiteID2 integer NOT NULL DEFAULT 0, TargetSubmitSiteGroupID2 integer NOT NULL DEFAULT 0,
+  ReadRecordField varchar(100), GlobalFields text, ClearAfterSubmit smallint NOT NULL DEFAULT 0, StatusFields text);
+CREATE TABLE IF NOT EXISTS tdCMSContentTypeSiteTypes (ContentTypeID integer, SiteTypeID integer, PRIMARY KEY (ContentTypeID, SiteTypeID));
+CREATE TABLE IF NOT EXISTS tdCMSCheckboxs (ContentID integer PRIMARY KEY, NameIndividual varchar(100));
+CREATE TABLE IF NOT EXISTS tdCMSContactRequests (RequestID integer PRIMARY KEY, Name varchar(100), EMail varchar(255), Message text);
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID, AssemblyName, ClassName) VALUES
+  (5, 'Kontaktformular', 19, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddinDynamicForm', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddinDynamicForm.DynamicForm');
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (4, 'Kontakt', 5, '<DIV><INPUT NAME="DynForm_Name"><INPUT NAME="DynForm_EMail"></DIV>');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (6, 'Kontakt', 1, 5, 4);
+INSERT INTO tdCMSSiteTypeDynamicForms (SiteTypeID, PKStatusID, TableName, PKField, PKFromRecordID, SaveAfterCheck, FieldInfos) VALUES
+  (5, 901, 'tdCMSContactRequests', 'RequestID', -1, -1,
+   '<FieldInfos><Fields>Name;EMail</Fields><FieldNames>Name;E-Mail</FieldNames><MandetoryFields>-1;-1</MandetoryFields></FieldInfos>');
+-- 011 CMS administration: a site type is a member type (1000 + SiteTypeID) of the web designer with
+-- the design actions of its site type class; deleting a site type (data event CMSSiteTypes/Delete,
+-- before) removes them through CMSSiteType.
+CREATE TABLE IF NOT EXISTS tdPrintFormsMemberTypes (MemberTypeID integer PRIMARY KEY, MemberTypeDesc varchar(255), DesignType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPrintFormsActions (ActionID integer, MemberTypeID integer, ActionDesc varchar(255), ActionText varchar(1000),
+  GroupID integer NOT NULL DEFAULT 0, DesignType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypeClassActions (SiteTypeClassID integer, ActionDesc varchar(255), ActionText varchar(1000));
+INSERT INTO tdCMSSiteTypeClassActions (SiteTypeClassID, ActionDesc, ActionText) VALUES (0, 'Seite', '[Content]'), (29, 'Suchtext', '<INPUT NAME="DataView_AllFields">');
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('CMSSiteTypes', 'Delete', 1, 1, 3, 'dorrador.FrontendApp.CMS.ASPCMSTools.dll', 'dorrador.FrontendApp.CMS.ASPCMSTools.CMSSiteType');
 
 -- ---------------------------------------------------------------------------------------------
 -- Report lists (issue 7): the report engines (071 SmartReportTools.goGenerateReportPageObject,
@@ -1438,7 +1466,7 @@ CREATE TABLE IF NOT EXISTS tdStockJournalWarehouse (JournalWarehouseID integer P
   QuantityAdded numeric(19,4) NOT NULL DEFAULT 0, QuantityRemoved numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), WarehouseID integer,
   VariantID integer NOT NULL DEFAULT 0, InternalProductValue numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStockJournalSerialNumbers (JournalWarehouseID integer, IdentGroup integer, PRIMARY KEY (JournalWarehouseID, IdentGroup));
-CREATE TABLE IF NOT EXISTS tdStockErr (ProductID integer, VariantID integer, WarehouseID integer, Quantity numeric(19,4), QuantityJournal numeric(19,4));
+CREATE TABLE IF NOT EXISTS tdStockErr (ProductID integer, Value1 numeric(19,4), Value2 numeric(19,4), CheckType integer);
 CREATE TABLE IF NOT EXISTS tdStockSessionPos (PosID integer PRIMARY KEY, SessionID integer, PosState integer NOT NULL DEFAULT 0,
   MovementType integer, ProductID integer, SourceWarehouseID integer NOT NULL DEFAULT 0, TargetWarehouseID integer NOT NULL DEFAULT 0,
   Quantity numeric(19,4), Unit varchar(50), Price numeric(19,4) NOT NULL DEFAULT 0, MovementDate timestamp,
@@ -1451,6 +1479,10 @@ INSERT INTO tdStockWithDrawalTypes (StockWithDrawalID, StockWithDrawalDesc, Stoc
 INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID, WarehouseType, AllowNegative) VALUES
   (9521, 'L-9521', 0, 1, 2), (9522, 'L-9522', 0, 1, 1);
 INSERT INTO tdWarehouseDivisions (WarehouseID, DivisionID) VALUES (9521, 1), (9522, 1);
+-- The rebuild of the stock from the journals and the shelf-life list, server processes.
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('StockCheck', 'dorrador.BusinessTasks.Stock.StockMovement', 'dorrador.BusinessTasks.Stock.StockMovement.StockCheck', 50),
+  ('StockShelfLifeList', 'dorrador.BusinessTasks.Stock.StockMovement', 'dorrador.BusinessTasks.Stock.StockMovement.StockShelfLifeList', 50);
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, StockWithDrawalProcedure) VALUES
   (9521, 'P-9521', 'Stk', 1), (9522, 'P-9522', 'Stk', 1);
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, StockWithDrawalProcedure, AllowNegative) VALUES (9523, 'P-9523', 'Stk', 1, 1);
@@ -1458,6 +1490,9 @@ INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, StockWithDrawalProce
 -- show the validity of each variant.
 ALTER TABLE tdDimensionValues ADD COLUMN IF NOT EXISTS IsExpired smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD COLUMN IF NOT EXISTS ValidTo timestamp;
+-- 074 FrontendApp.ASPStockInfo: a product's own warehouse and the stock flag of its type.
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Warehouse integer NOT NULL DEFAULT 0;
+INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock) VALUES (0, 'Lagerartikel', -1);
 -- 155: the days of journal a valuation averages over (0: all), and the recalculation of the
 -- products' valuations, a server process.
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Stock_ValuationDays', '0');
@@ -1473,3 +1508,64 @@ ALTER TABLE tdOpenItemsCredSub ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD 
   ADD COLUMN IF NOT EXISTS CashDiscountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountExternal numeric(19,4) NOT NULL DEFAULT 0;
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
 VALUES ('Workplace', 'WorkplaceStart', 1, 112, 3, 'dorrador.BusinessTasks.OpenItems.Accounting', 'dorrador.BusinessTasks.OpenItems.Accounting.UpdateOpenItems');
+
+-- ---------------------------------------------------------------------------------------------
+-- 080 FrontendApp.WebPortal.Base, 005 portal document elements: portals, their pages, the
+-- elements of a page (made by the assembly and class of their type), element properties and
+-- texts, portal rights on records, a document's alternative texts; the document-record handler.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdWPPortals (PortalID integer PRIMARY KEY, PortalName varchar(100), PortalLanguage varchar(10) NOT NULL DEFAULT '',
+  UseAbsoluteLinks smallint NOT NULL DEFAULT 0, XHTML smallint NOT NULL DEFAULT 0, UseApprovals smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWPPages (PageID integer PRIMARY KEY, PortalID integer NOT NULL DEFAULT 0, ParentPage integer NOT NULL DEFAULT 0,
+  PageIndex integer NOT NULL DEFAULT 0, PageDesc varchar(255), LogValueID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWPElementTypes (ElementTypeID integer PRIMARY KEY, TypeName varchar(100), AssemblyName varchar(255), ClassName varchar(255));
+CREATE TABLE IF NOT EXISTS tdWPElements (ElementID integer PRIMARY KEY, PortalID integer NOT NULL DEFAULT 0, PageID integer NOT NULL DEFAULT 0,
+  ParentElement integer NOT NULL DEFAULT 0, ElementIndex integer NOT NULL DEFAULT 0, ElementName varchar(100), ElementTypeID integer);
+CREATE TABLE IF NOT EXISTS tdWPElementProperties (ElementID integer, PropertyName varchar(100), PropertyValue text, PRIMARY KEY (ElementID, PropertyName));
+CREATE TABLE IF NOT EXISTS tdWPElementTexts (ElementID integer, TextName varchar(100), Language varchar(10) NOT NULL DEFAULT '', TextValue text,
+  PRIMARY KEY (ElementID, TextName, Language));
+CREATE TABLE IF NOT EXISTS tdWPRecordPermissions (EntityID integer, RecordID integer, PermissionGroup varchar(100), PRIMARY KEY (EntityID, RecordID, PermissionGroup));
+CREATE TABLE IF NOT EXISTS tdWPDocumentAltTexts (DocumentID integer, Language varchar(10), AltText varchar(255), PRIMARY KEY (DocumentID, Language));
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS PermissionGroups varchar(255) NOT NULL DEFAULT '';
+ALTER TABLE tsDocumentTypes ADD COLUMN IF NOT EXISTS DocumentType varchar(50);
+ALTER TABLE tdDocuments ADD COLUMN IF NOT EXISTS ShowLanguage varchar(10);
+INSERT INTO tsDocumentTypes (DocumentTypeID, DocumentTypeDescIIS, DocumentExtension, DocumentType) VALUES (8001, 'image/png', '.png', 'Image'),
+  (8002, 'text/uri-list', '', 'Link') ON CONFLICT DO NOTHING;
+INSERT INTO tdDocuments (DocumentID, DocumentPath, DocumentType, DocumentDesc, PrivateDocID) VALUES (8001, 'images\logo.png', 8001, 'Logo', 0),
+  (8002, 'images\plan.png', 8001, 'Plan', 8002) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPDocumentAltTexts (DocumentID, Language, AltText) VALUES (8001, 'DE', 'Firmenlogo') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPortals (PortalID, PortalName, PortalLanguage) VALUES (1, 'shop', 'DE') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (1, 1, 'Start') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
+  (501, 'FormDocImage', 'dorrador.FrontendApp.WebPortal.Elements.Doc', 'dorrador.FrontendApp.WebPortal.Elements.Doc.FormDocImage'),
+  (502, 'FormDocLink', 'dorrador.FrontendApp.WebPortal.Elements.Doc', 'dorrador.FrontendApp.WebPortal.Elements.Doc.FormDocLink'),
+  (503, 'FormDocLinkImg', 'dorrador.FrontendApp.WebPortal.Elements.Doc', 'dorrador.FrontendApp.WebPortal.Elements.Doc.FormDocLinkImg'),
+  (504, 'FormDocVideo', 'dorrador.FrontendApp.WebPortal.Elements.Doc', 'dorrador.FrontendApp.WebPortal.Elements.Doc.FormDocVideo'),
+  (505, 'FormDocYouTubeVideo', 'dorrador.FrontendApp.WebPortal.Elements.Doc', 'dorrador.FrontendApp.WebPortal.Elements.Doc.FormDocYouTubeVideo')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
+  (1, 1, 1, 0, 1, 'Logo', 501), (2, 1, 1, 0, 2, 'LogoLink', 502) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (1, 'AltText', '-1'), (1, 'Width', '120'),
+  (2, 'ClassLink', 'doclink') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (2, 'LabelText', '', 'Download'),
+  (2, 'Text', '', 'Logo laden') ON CONFLICT DO NOTHING;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
+VALUES ('WebPortal', 'DataSourceRecord', 1, 5, 4, 'dorrador.FrontendApp.WebPortal.Elements.Doc', 'dorrador.FrontendApp.WebPortal.Elements.Doc.EventDocRecord')
+  ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 121 Resources: plannings and their allocations on resources. 052 Workprocesses: the component
+-- positions (type 3) that use a work process. 158 DoubleCheck: the fields compared per entity.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdResourcePlannings (PlanningID integer PRIMARY KEY, PlanningTypeID integer NOT NULL DEFAULT 0,
+  PlanningDesc varchar(200), EntityMasterID integer NOT NULL DEFAULT -1, StartTime timestamp, EndTime timestamp, Owner varchar(50),
+  State integer NOT NULL DEFAULT 0, Direction integer NOT NULL DEFAULT 0, PlanningNumber varchar(50), CheckingLog text);
+CREATE TABLE IF NOT EXISTS tdResourcePlanningAllocation (PlanningID integer, PlanningAllocationID integer, ResourceID integer NOT NULL DEFAULT 0,
+  FromTime timestamp, ToTime timestamp, PlanningAllocationDesc varchar(200), Amount numeric(19,8) NOT NULL DEFAULT 0,
+  MaxUsage integer NOT NULL DEFAULT 100, IsGroup smallint NOT NULL DEFAULT 0, GroupMasterID integer NOT NULL DEFAULT 0,
+  ResourceMasterID integer NOT NULL DEFAULT 0, State integer NOT NULL DEFAULT 0, PRIMARY KEY (PlanningID, PlanningAllocationID));
+CREATE TABLE IF NOT EXISTS tdComponents (ComponentID integer PRIMARY KEY, DescriptionText varchar(255));
+ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS ComponentID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsDoubleCheckFields (EntityID integer, FieldName varchar(100), PRIMARY KEY (EntityID, FieldName));
+INSERT INTO tdComponents (ComponentID, DescriptionText) VALUES (9301, 'Gehäuse') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentID) VALUES (930101, 3, 9351, 9301) ON CONFLICT DO NOTHING;

@@ -51,7 +51,7 @@ Public Class FormDocYouTubeVideo
 		If lDocumentID = 0 Then Return True
 
 		'make sure, this document is really an youtube videolink
-		If glGetDBValue(moPortalInfo.oClientInfo, "documenttype", "tdDocuments", "DocumentID=" & lDocumentID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData) <> 24 Then
+		If glGetDBValue(moPortalInfo.oClientInfo, "documenttype", "tdDocuments", "DocumentID=" & lDocumentID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) <> 24 Then
 			Return True
 		End If
 
@@ -59,7 +59,7 @@ Public Class FormDocYouTubeVideo
            ' With CheckLanguage off the language column is never read and every language sees the
            ' video.
            If bCheckLanguage Then
-               sLanguage = gsGetDBValue(moPortalInfo.oClientInfo, "showlanguage", "tdDocuments", "DocumentID=" & lDocumentID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+               sLanguage = gsGetDBValue(moPortalInfo.oClientInfo, "showlanguage", "tdDocuments", "DocumentID=" & lDocumentID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                'Show only documents if they are tagged for a specific language
                If sLanguage Is Nothing = False AndAlso sLanguage <> "*" AndAlso sLanguage <> "" Then
@@ -73,7 +73,7 @@ Public Class FormDocYouTubeVideo
            '--- get the URL of the video you want to embed
            'e.g.: http://www.youtube.com/watch?v=x-zz32eQ8K8&feature=youtu.be
 
-           sVideoPath = gsGetDBValue(moPortalInfo.oClientInfo, "DocumentPath", "tdDocuments", "DocumentID=" & lDocumentID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+           sVideoPath = gsGetDBValue(moPortalInfo.oClientInfo, "DocumentPath", "tdDocuments", "DocumentID=" & lDocumentID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
            ' Long links keep everything after the last "v=".
            If sVideoPath.Contains("youtube") = True Then

@@ -52,7 +52,7 @@ Public Class EventDocRecord
 
 									lDocumentID = oRS("WPParamField").lValue
 
-									Dim lPrivateDocID As Integer = glGetDBValue(oClientInfo, "PrivateDocID", "tdDocuments", "DocumentID=" & lDocumentID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
+									Dim lPrivateDocID As Integer = glGetDBValue(oClientInfo, "PrivateDocID", "tdDocuments", "DocumentID=" & lDocumentID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 									' A PrivateDocID of 0 or -1 counts as not private, so the
 									' record stays visible without any permission check.
@@ -61,7 +61,7 @@ Public Class EventDocRecord
 									End If
 
 									'check permission
-									If ItemApprovals.gbCheckItemPermission(oClientInfo, 6000, lDocumentID, Sys.Permissions.Permissions.wfEnumPermissions.wfPermDisplay,
+									If ItemApprovals.gbCheckItemPermission(oClientInfo, 6000, lDocumentID, Sys.Permissions.Permissions.wfEnumPermissions.wfPermissionReadOnly,
 									oClientInfo.oClientProperties.sCurrentUser, 0) = False Then
 										oDataSourceInfo.Prop("HideRecord") = True
 										Exit Sub
@@ -69,7 +69,7 @@ Public Class EventDocRecord
 
 									' Reached only after the display permission passed.
 									' Failing either check hides the record.
-									If Toolfunctions.gbCheckRights(oPortalInfo, lDocumentID, wfEnumRecordEntityIDs.iweDoc) = False Then
+									If Toolfunctions.gbCheckRights(oPortalInfo, lDocumentID, wfEnumRecordEntityIDs.wfDocuments) = False Then
 										oDataSourceInfo.Prop("HideRecord") = True 'Do not display
 										Exit Sub
 									End If

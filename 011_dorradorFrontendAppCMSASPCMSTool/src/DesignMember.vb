@@ -20,7 +20,7 @@ Friend Class DesignMember
 
 			Dim lNewMemberID As Integer
 			' The member is typed as the site type plus 1000, matching DesignMemberType.
-			lNewMemberID = gnCreateNewMember(oClientInfo, sDesc, 1000 + lSiteTypeID)
+			lNewMemberID = dorrador.BusinessTasks.PrintServices.Section.glCreateNewSection(oClientInfo, sDesc, CStr(1000 + lSiteTypeID))
 
             glDBUpdate(oClientInfo, "tdCMSLayouts", "DesignerID=" & lNewMemberID, "LayoutID=" & lLayoutID)
 

@@ -42,21 +42,21 @@ Public Class Functions
 
             oWorkProcess.gbLoad(oClientInfo, lWorkProcessID)
             ' ID 0 makes gbSave insert a new row instead of updating the source.
-            oWorkProcess.oMember.SetProp("WorkProcessID", 0)
+            oWorkProcess.oMember.Prop("WorkProcessID") = 0
 
             ' A template keeps no reference, while a plain copy points back to its source
             ' through RefTemplateID.
             If bAsTemplate Then
-                oWorkProcess.oMember.SetProp("RefTemplateID", 0)
-                oWorkProcess.oMember.SetProp("IsTemplate", True)
+                oWorkProcess.oMember.Prop("RefTemplateID") = 0
+                oWorkProcess.oMember.Prop("IsTemplate") = True
             Else
-                oWorkProcess.oMember.SetProp("RefTemplateID", lWorkProcessID)
-                oWorkProcess.oMember.SetProp("IsTemplate", False)
+                oWorkProcess.oMember.Prop("RefTemplateID") = lWorkProcessID
+                oWorkProcess.oMember.Prop("IsTemplate") = False
             End If
 
             ' An empty description keeps the source's Name1.
             If Not sWorkProcessDesc = "" Then
-                oWorkProcess.oMember.SetProp("Name1", sWorkProcessDesc)
+                oWorkProcess.oMember.Prop("Name1") = sWorkProcessDesc
             End If
 
             ' Saved without children so the new ID exists before the children are written with
@@ -64,34 +64,34 @@ Public Class Functions
             oWorkProcess.gbSave(oClientInfo)
 
             For Each oWorkProcessRes In oWorkProcess.WorkprocessResources
-                oWorkProcessRes.oMember.SetProp("WorkProcessID", oWorkProcess.lWorkprocessID)
+                oWorkProcessRes.oMember.Prop("WorkProcessID") = oWorkProcess.lWorkprocessID
                 oWorkProcessRes.gbSave(oClientInfo, oWorkProcess.lWorkprocessID)
                 For Each oWorkProcessResTime In oWorkProcessRes.WorkProcessResTimes
-                    oWorkProcessResTime.oMember.SetProp("WorkProcessID", oWorkProcess.lWorkprocessID)
+                    oWorkProcessResTime.oMember.Prop("WorkProcessID") = oWorkProcess.lWorkprocessID
                     ' Reset to 0 like the main ID before saving under the new work step.
-                    oWorkProcessResTime.oMember.SetProp("WorkProcessResourceTimeID", 0)
+                    oWorkProcessResTime.oMember.Prop("WorkProcessResourceTimeID") = 0
                     oWorkProcessResTime.gbSave(oClientInfo)
                 Next
                 For Each oWorkProcessResCost In oWorkProcessRes.WorkProcessResCosts
-                    oWorkProcessResCost.oMember.SetProp("WorkProcessID", oWorkProcess.lWorkprocessID)
-                    oWorkProcessResCost.oMember.SetProp("WorkProcessResourceCostID", 0)
+                    oWorkProcessResCost.oMember.Prop("WorkProcessID") = oWorkProcess.lWorkprocessID
+                    oWorkProcessResCost.oMember.Prop("WorkProcessResourceCostID") = 0
                     oWorkProcessResCost.gbSave(oClientInfo)
                 Next
             Next
 
             For Each oWorkProcessTime In oWorkProcess.WorkProcessTimes
-                oWorkProcessTime.oMember.SetProp("WorkProcessID", oWorkProcess.lWorkprocessID)
-                oWorkProcessTime.oMember.SetProp("WorkProcessTimeID", 0)
+                oWorkProcessTime.oMember.Prop("WorkProcessID") = oWorkProcess.lWorkprocessID
+                oWorkProcessTime.oMember.Prop("WorkProcessTimeID") = 0
                 oWorkProcessTime.gbSave(oClientInfo)
             Next
 
             For Each oWorkProcessCost In oWorkProcess.WorkProcessCosts
-                oWorkProcessCost.oMember.SetProp("WorkProcessID", oWorkProcess.lWorkprocessID)
-                oWorkProcessCost.oMember.SetProp("WorkProcessCostID", 0)
+                oWorkProcessCost.oMember.Prop("WorkProcessID") = oWorkProcess.lWorkprocessID
+                oWorkProcessCost.oMember.Prop("WorkProcessCostID") = 0
                 oWorkProcessCost.gbSave(oClientInfo)
             Next
 
-            oWorkProcess.WorkProcessExternalProduction.oMember.SetProp("WorkProcessID", oWorkProcess.lWorkprocessID)
+            oWorkProcess.WorkProcessExternalProduction.oMember.Prop("WorkProcessID") = oWorkProcess.lWorkprocessID
             oWorkProcess.WorkProcessExternalProduction.gbSave(oClientInfo, oWorkProcess.lWorkprocessID)
 
             ' Committed only after every child is saved.

@@ -93,7 +93,7 @@ Public Class WorkProcess
         oRoot = oDoc.documentElement
         For Each oNode In oRoot.childNodes
             sNodeName = oNode.nodeName
-            Call oMember.SetProp(sNodeName, oNode.text)
+            oMember.Prop(sNodeName) = oNode.text
         Next
 
         gbInitFromXML = True
@@ -205,14 +205,14 @@ ExitSub:
             sTableDefPath = oClientInfo.sAppPath & "\ie50\manufacturing\basedata\workprocesses\tableworkprocessesMain.xml"
 
             If lWorkprocessID = 0 Then
-                If gbBuildInsertExpression(oClientInfo, sXml, sTableDefPath, sFieldNames, sFieldValues, sErrors) Then
+                If TableDefFunctions.gbBuildInsertExpression(oClientInfo, sXml, sTableDefPath, sFieldNames, sFieldValues, sErrors) Then
                     ' The new ID is taken before the INSERT and written into it explicitly.
                     lNewWorkprocessID = glGetNextRecordID(oClientInfo, "tdWorkprocesses")
                     sSQL = "INSERT INTO tdWorkprocesses(WorkprocessID," & sFieldNames & ") " & "VALUES(" & lNewWorkprocessID & "," & sFieldValues & ")"
                     If glDBExecute(oClientInfo, sSQL) > 0 Then
                         ' Set only after at least one row was inserted, so a failed insert
                         ' leaves the object on the insert path.
-                        Call oMember.SetProp("WorkprocessID", lNewWorkprocessID)
+                        oMember.Prop("WorkprocessID") = lNewWorkprocessID
                         If Not bWithSubs Then
                             gbSave = True
                             GoTo ExitSub
@@ -230,7 +230,7 @@ ExitSub:
                 ' the stored row. The difference between the two gives the UPDATE.
                 sNewXML = sXml()
                 Call gbLoad(oClientInfo, lWorkprocessID)
-                If gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sNewXML, sTableDefPath, sSQLUpdate, sErrors) Then
+                If TableDefFunctions.gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sNewXML, sTableDefPath, sSQLUpdate, sErrors) Then
                     ' An empty expression means nothing changed. It counts as success without
                     ' touching the database.
                     If sSQLUpdate <> "" Then

@@ -105,7 +105,7 @@ Public Class WorkProcessCost
 				lCostID = RecordID.glGetNextRecordID(oClientInfo, "tdWorkProcessCosts")
 				' The new ID must be set before sXml is built below, so the insert carries it.
 				oMember.Prop("WorkProcessCostID") = lCostID
-				If gbBuildInsertExpression(oClientInfo, sXml, sTableXMLPath, sFields, sValues, sErrors) Then
+				If TableDefFunctions.gbBuildInsertExpression(oClientInfo, sXml, sTableXMLPath, sFields, sValues, sErrors) Then
 					sSQL = "INSERT INTO tdWorkProcessCosts(" & sFields & ") VALUES(" & sValues & ")"
 					If glDBExecute(oClientInfo, sSQL) > 0 Then
 						gbSave = True
@@ -120,7 +120,7 @@ Public Class WorkProcessCost
 			Else
 				' The update sends only fields that differ from the baseline held in
 				' msXMLLoadValues.
-				If gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sXml, sTableXMLPath, sValues, sErrors) Then
+				If TableDefFunctions.gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sXml, sTableXMLPath, sValues, sErrors) Then
 					' No changed fields counts as success without a database call.
 					If sValues <> "" Then
 						' Zero affected rows, for example when the row is gone, is reported as

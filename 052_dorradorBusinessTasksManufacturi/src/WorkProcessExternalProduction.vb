@@ -149,7 +149,7 @@ Public Class WorkProcessExternalProduction
 				If oMember.sProp("ProductID","") = "" Then
 					oMember.Prop("ProductID") = 0
 				End If
-				If gbBuildInsertExpression(oClientInfo, sXml, sTableXMLPath, sFields, sValues, sErrors) Then
+				If TableDefFunctions.gbBuildInsertExpression(oClientInfo, sXml, sTableXMLPath, sFields, sValues, sErrors) Then
 					sSQL = "INSERT INTO tdWorkProcessExternalProduction(" & sFields & ") VALUES(" & sValues & ")"
 					If glDBExecute(oClientInfo, sSQL) > 0 Then
 						gbSave = True
@@ -169,7 +169,7 @@ Public Class WorkProcessExternalProduction
 				' that differ from the database.
 				Dim swXmlTosave As String = sXml
 				gbLoad(oClientInfo, Me.lWorkProcessID)
-				If gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, swXmlTosave, sTableXMLPath, sValues, sErrors) Then
+				If TableDefFunctions.gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, swXmlTosave, sTableXMLPath, sValues, sErrors) Then
 					If sValues <> "" Then
 						' All rows with this WorkProcessID are updated.
 						If glDBUpdate(oClientInfo, "tdWorkProcessExternalProduction", sValues, "WorkProcessID=" & lWorkProcessID) > 0 Then

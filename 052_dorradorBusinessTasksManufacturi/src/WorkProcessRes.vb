@@ -56,7 +56,7 @@ Public Class WorkProcessRes
             oXMLRoot = oXMLDoc.documentElement
             For Each oField In oXMLRoot.childNodes()
                 sFieldName = oField.nodeName
-                oMember.set_Prop(sFieldName, oField.text)
+                oMember.Prop(sFieldName) = oField.text
             Next
         End If
 
@@ -142,20 +142,20 @@ Public Class WorkProcessRes
 
     Public ReadOnly Property lWorkProcessID() As Integer
         Get
-            lWorkProcessID = oMember.get_lProp("WorkProcessID", 0)
+            lWorkProcessID = oMember.lProp("WorkProcessID", 0)
         End Get
     End Property
 
 
     Public ReadOnly Property lResourceID() As Integer
         Get
-            lResourceID = oMember.get_lProp("ResourceID", 0)
+            lResourceID = oMember.lProp("ResourceID", 0)
         End Get
     End Property
 
     Public ReadOnly Property lResourceGroupID() As Integer
         Get
-            lResourceGroupID = oMember.get_lProp("ResourceGroupID", 0)
+            lResourceGroupID = oMember.lProp("ResourceGroupID", 0)
         End Get
     End Property
 
@@ -194,11 +194,11 @@ Public Class WorkProcessRes
         Dim oSub As WorkProcessResCost
         Dim oSubTime As WorkProcessResTime
 
-        oMember.set_Prop("WorkProcessID", lWorkProcessID)
+        oMember.Prop("WorkProcessID") = lWorkProcessID
         If lResourceID <> -1 Then
-            oMember.set_Prop("ResourceID", lResourceID)
+            oMember.Prop("ResourceID") = lResourceID
         Else
-            lResourceID = oMember.get_lProp("ResourceID", 0)
+            lResourceID = oMember.lProp("ResourceID", 0)
         End If
 
         ' Existence is matched on all three keys, so a changed ResourceGroupID inserts a new row
@@ -210,7 +210,7 @@ Public Class WorkProcessRes
 
             If bInsert = True Then
                 sSQL = "INSERT INTO tdWorkProcessResources(WorkProcessID,ResourceID,Quantity,ResourceGroupID) VALUES(" &
-                        Me.lWorkProcessID & "," & Me.lResourceID & "," & oMember.get_lProp("Quantity", 0) & "," & lResourceGroupID & ")"
+                        Me.lWorkProcessID & "," & Me.lResourceID & "," & oMember.lProp("Quantity", 0) & "," & lResourceGroupID & ")"
                 If Sys.Data.DataMethods2.glDBExecute(oClientInfo, sSQL) > 0 Then
                     ' Without children, a successful write returns True here and skips the refresh
                     ' of msXMLLoadValues at the end.
@@ -228,7 +228,7 @@ Public Class WorkProcessRes
                 ' Only Quantity is written on update; the key columns are used solely to find the
                 ' row.
                 If Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdWorkProcessResources", _
-                                        "Quantity=" & oMember.get_lProp("Quantity", 0), _
+                                        "Quantity=" & oMember.lProp("Quantity", 0), _
                                         "WorkProcessID=" & lWorkProcessID & " AND ResourceID=" & lResourceID & " AND ResourceGroupID=" & lResourceGroupID) > 0 Then
                     If bWithSubs = False Then
                         gbSave = True

@@ -53,7 +53,7 @@ Public Class WorkProcessResCost
             oXMLRoot = oXMLDoc.documentElement
             For Each oField In oXMLRoot.childNodes()
                 sFieldName = oField.nodeName
-                oMember.set_Prop(sFieldName, oField.text)
+                oMember.Prop(sFieldName) = oField.text
             Next
         End If
 
@@ -83,25 +83,25 @@ Public Class WorkProcessResCost
 
     Public ReadOnly Property lWorkProcessID() As Integer
         Get
-            lWorkProcessID = oMember.get_lProp("WorkProcessID", 0)
+            lWorkProcessID = oMember.lProp("WorkProcessID", 0)
         End Get
     End Property
 
     Public ReadOnly Property lResourceID() As Integer
         Get
-            lResourceID = oMember.get_lProp("ResourceID", 0)
+            lResourceID = oMember.lProp("ResourceID", 0)
         End Get
     End Property
 
     Public ReadOnly Property lResourceGroupID() As Integer
         Get
-            lResourceGroupID = oMember.get_lProp("ResourceGroupID", 0)
+            lResourceGroupID = oMember.lProp("ResourceGroupID", 0)
         End Get
     End Property
 
     Public ReadOnly Property lWorkProcessResourceCostID() As Integer
         Get
-            lWorkProcessResourceCostID = oMember.get_lProp("WorkProcessResourceCostID", 0)
+            lWorkProcessResourceCostID = oMember.lProp("WorkProcessResourceCostID", 0)
         End Get
     End Property
 
@@ -115,7 +115,7 @@ Public Class WorkProcessResCost
         Dim sValues As String = ""
         Dim sTempFile As String
 
-        lID = oMember.get_lProp("WorkProcessResourceCostID", 0)
+        lID = oMember.lProp("WorkProcessResourceCostID", 0)
 
         Try
 
@@ -128,7 +128,7 @@ Public Class WorkProcessResCost
                 ' the inserted fields. It stays set if the insert fails, and a later call then
                 ' takes the update path.
                 lID = Sys.Data.RecordID.glGetNextRecordID(oClientInfo, "tdWorkProcessResourceCosts")
-                oMember.set_Prop("WorkProcessResourceCostID", lID)
+                oMember.Prop("WorkProcessResourceCostID") = lID
                 If Sys.Main.TableDefFunctions.gbBuildInsertExpression(oClientInfo, Me.sXml, sTempFile, sFields, sValues, sErrors, False, -1) = True Then
                     sSql = "INSERT INTO tdWorkProcessResourceCosts(" & sFields & ") VALUES(" & sValues & ")"
                     If Sys.Data.DataMethods2.glDBExecute(oClientInfo, sSql) > 0 Then

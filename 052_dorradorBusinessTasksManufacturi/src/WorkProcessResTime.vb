@@ -148,7 +148,7 @@ Public Class WorkProcessResTime
                 ' carries the key column.
                 lID = RecordID.glGetNextRecordID(oClientInfo, "tdWorkProcessResourceTimes")
                 oMember.Prop("WorkProcessResourceTimeID") = lID
-                If gbBuildInsertExpression(oClientInfo, sXml(), sDBFilePath, sSQLFields, sSQLValues, sErrorDescription) Then
+                If TableDefFunctions.gbBuildInsertExpression(oClientInfo, sXml(), sDBFilePath, sSQLFields, sSQLValues, sErrorDescription) Then
                     sSQL = "INSERT INTO tdWorkProcessResourceTimes(" & sSQLFields & ") VALUES(" & sSQLValues & ")"
                     ' Success only when the statement affected at least one row; otherwise the
                     ' field and value lists are logged and added to oErrors.
@@ -156,7 +156,7 @@ Public Class WorkProcessResTime
                         gbSave = True
                     Else
                         oClientInfo.LogSysEvent("Error saving WorkProcessResTime:Fields(" & sSQLFields & "):Values(" & sSQLValues & "):Errors(" & sErrorDescription & ")")
-                        oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResTime:Fields(" & sSQLFields & "):Values(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+                        oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResTime:Fields(" & sSQLFields & "):Values(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
                 Else
                     sErrorDescription = wfIBaseUpdate.BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, "tdWorkProcessResourceTimes", sErrorDescription)
@@ -170,14 +170,14 @@ Public Class WorkProcessResTime
                 ' new values.
                 rs = grsGetDBRecordset(oClientInfo, "*", "tdWorkProcessResourceTimes", "WorkProcessResourceTimeID=" & lID)
                 sXmlOld = gsRecord2Xml(rs)
-                If gbBuildUpdateExpression(oClientInfo, sXmlOld, sXml, sDBFilePath, sSQLValues, sErrorDescription) Then
+                If TableDefFunctions.gbBuildUpdateExpression(oClientInfo, sXmlOld, sXml, sDBFilePath, sSQLValues, sErrorDescription) Then
                     ' An empty value list is treated as success without touching the database.
                     If Not sSQLValues = "" Then
                         If glDBUpdate(oClientInfo, "tdWorkProcessResourceTimes", sSQLValues, "WorkProcessResourceTimeID=" & lID) > 0 Then
                             gbSave = True
                         Else
                             oClientInfo.LogSysEvent("Error saving WorkProcessResTime:Update(" & sSQLValues & "):Errors(" & sErrorDescription & ")")
-                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResTime:Update(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResTime:Update(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                         End If
                     Else
                         gbSave = True
@@ -189,7 +189,7 @@ Public Class WorkProcessResTime
             End If
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error saving WorkProcessResTime:" & ex.Message)
-            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResTime:" & ex.Message, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResTime:" & ex.Message, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
         ' Runs whether or not the save succeeded, so msXMLLoadValues then holds the generated
         ' ID and BaseTimeValue.

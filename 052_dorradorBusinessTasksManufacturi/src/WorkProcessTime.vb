@@ -138,7 +138,7 @@ Public Class WorkProcessTime
                 lID = RecordID.glGetNextRecordID(oClientInfo, "tdWorkProcessTimes")
                 ' Stored back before building the insert so the XML carries the key column.
                 oMember.Prop("WorkProcessTimeID") = lID
-                If gbBuildInsertExpression(oClientInfo, sXml(), sDBFilePath, sSQLFields, sSQLValues, sErrorDescription) Then
+                If TableDefFunctions.gbBuildInsertExpression(oClientInfo, sXml(), sDBFilePath, sSQLFields, sSQLValues, sErrorDescription) Then
                     ' When the builder returns no fields, no insert runs, no error is added
                     ' and gbSave returns False.
                     If Not sSQLFields = "" Then
@@ -147,7 +147,7 @@ Public Class WorkProcessTime
                             gbSave = True
                         Else
                             oClientInfo.LogSysEvent("Error saving WorkProcessTime:Fields(" & sSQLFields & "):Values(" & sSQLValues & "):Errors(" & sErrorDescription & ")")
-                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessTime:Fields(" & sSQLFields & "):Values(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessTime:Fields(" & sSQLFields & "):Values(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                         End If
                     End If
                 Else
@@ -162,14 +162,14 @@ Public Class WorkProcessTime
                 ' the current values.
                 rs = grsGetDBRecordset(oClientInfo, "*", "tdWorkProcessTimes", "WorkProcessTimeID=" & lID)
                 sXmlOld = gsRecord2Xml(rs)
-                If gbBuildUpdateExpression(oClientInfo, sXmlOld, sXml, sDBFilePath, sSQLValues, sErrorDescription) Then
+                If TableDefFunctions.gbBuildUpdateExpression(oClientInfo, sXmlOld, sXml, sDBFilePath, sSQLValues, sErrorDescription) Then
                     ' An empty value list counts as success without a database call.
                     If Not sSQLValues = "" Then
                         If glDBUpdate(oClientInfo, "tdWorkProcessTimes", sSQLValues, "WorkProcessTimeID=" & lID) > 0 Then
                             gbSave = True
                         Else
                             oClientInfo.LogSysEvent("Error saving WorkProcessTime:Update(" & sSQLValues & "):Errors(" & sErrorDescription & ")")
-                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessTime:Update(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+                            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessTime:Update(" & sSQLValues & "):Errors(" & sErrorDescription & ")", "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                         End If
                     Else
                         gbSave = True
@@ -181,7 +181,7 @@ Public Class WorkProcessTime
             End If
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error saving WorkProcessTime:" & ex.Message)
-            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessTime:" & ex.Message, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+            oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessTime:" & ex.Message, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
         ' Runs whether or not the save succeeded, so msXMLLoadValues then includes the
         ' generated ID and BaseTimeValue.

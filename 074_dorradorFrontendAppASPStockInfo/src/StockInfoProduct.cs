@@ -2,8 +2,8 @@ using System;
 using System.Web;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
-using dorrador.Sys.Web.Users.Permission;
 using dorrador.Sys.Xml;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.FrontendApp.ASPStockInfo
 {
@@ -55,7 +55,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
                 if (!rsStockInfo.EOF)
                 {
                     // es gibt einen allgemeinen Lagerplatz
-                    lWarehouseID = rsStockInfo.Fields["MainWarehouse"].lValue;
+                    lWarehouseID = rsStockInfo.get_Fields("MainWarehouse").lValue;
                     // Rows are ordered by DivisionNr, so the general entry (0) comes first and a
                     // division-specific entry, if present, second.
                     rsStockInfo.MoveNext();
@@ -65,7 +65,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
                     if (!rsStockInfo.EOF & bDivisionDependency)
                         //Es gibt einen speziellen Lagerplatz, der nach dem allgemeinen kommt
                         //gibt es auf der Abteilung abhängige Lagerverwaltung
-                        lWarehouseID = rsStockInfo.Fields["MainWarehouse"].lValue;
+                        lWarehouseID = rsStockInfo.get_Fields("MainWarehouse").lValue;
                 }
 
                 //Einheitenfeld bestimmen

@@ -3,6 +3,7 @@ using System.Web;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.FrontendApp.ASPStockInfo
 {

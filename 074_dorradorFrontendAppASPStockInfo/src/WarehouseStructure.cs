@@ -6,6 +6,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
     using dorrador.Sys.Main;
     using dorrador.Sys.Tools;
     using dorrador.Sys.Xml;
+    using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
     /// <summary> Description based on clsWarehouseStructure
     /// <para />================================================================================
@@ -183,7 +184,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
                 // Removing the prefix gives the column name, e.g. "txtWarehouseDesc" becomes
                 // WarehouseDesc. Fields without a matching column are left out.
                 sFieldName = StringFunctions.Mid(sFieldName, 4);
-                if (oRecordset.Fields.bItemExists(sFieldName))
+                if (oRecordset.Fields.get_bItemExists(sFieldName))
                 {
                     if (gsSQL.bIsNotNullOrEmpty()) gsSQL += ",";
                     gsSQL += sFieldName + " = " + sFieldContent;
@@ -199,7 +200,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
 
             // The type is read after the update so that a WarehouseType changed in this call
             // decides the lock.
-            lWarehouseType = (int) DataMethods.glGetDBValue(oClientInfo, "WarehouseType", "tdWarehouses", "WarehouseID=" + lWarehouseID, (object) 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            lWarehouseType = (int) DataMethods.glGetDBValue(oClientInfo, "WarehouseType", "tdWarehouses", "WarehouseID=" + lWarehouseID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             sOldMovementExclusion = DataMethods.gsGetDBValue(oClientInfo, "MovementExclusion", "tdWarehouseTypes", "WarehouseTypeID=" + lWarehouseType, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (sOldMovementExclusion.bIsNotNullOrEmpty())
                 StockLock.glSetLock(oClientInfo, lWarehouseID, "Warehouse", sOldMovementExclusion, lWarehouseID);

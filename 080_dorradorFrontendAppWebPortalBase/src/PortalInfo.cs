@@ -45,7 +45,7 @@ namespace dorrador.FrontendApp.WebPortal.Base
                 bUseAbsoluteLinks = frs[2].bValue;
                 bXHTML = frs[3].bValue;
             }
-            if (sLanguage == "") sLanguage = oClientInfo.oClientProperties.sLanguage;
+            if (sLanguage == "") sLanguage = oClientInfo.oClientProperties.sCurrentLanguage;
             bSSL = this.oRequest.IsSecureConnection;
             oLogInInfo.bLoad(oClientInfo);
         }

@@ -149,7 +149,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                         // 6000 is the one used for the group read permission.
                         DocDocumentsT.gbAddDocumentRef(oClientInfo, lDocID, lContactID, 15);
                         if (sPermissionUserGroup.bIsNotNullOrEmpty())
-                            ItemApprovals.gbSetItemApproval(oClientInfo, 6000, lDocID, Permissions.wfEnumPermissions.wfPermissionReadOnly, sPermissionUserGroup);
+                            ItemApprovals.gbSetItemApproval(oClientInfo, 6000, lDocID, Permissions.wfEnumPermissions.wfPermissionReadOnly, sPermissionUserGroup, -1);
                         if (bSetDocumentsNotSystem)
                             DataMethods2.glDBUpdate(oClientInfo, "tdDocuments", "SystemDoc=0", "DocumentID=" + DataTypeFunctions.glCInt(sDocIDTemp).ToString());
                     }
@@ -311,7 +311,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                             {
                                 DocDocumentsT.gbAddDocumentRef(oClientInfo, DataTypeFunctions.glCInt(sDocIDTemp), lContactID, 15);
                                 if (sPermissionUserGroup.bIsNotNullOrEmpty())
-                                    ItemApprovals.gbSetItemApproval(oClientInfo, 6000, DataTypeFunctions.glCInt(sDocIDTemp), Permissions.wfEnumPermissions.wfPermissionReadOnly, sPermissionUserGroup);
+                                    ItemApprovals.gbSetItemApproval(oClientInfo, 6000, DataTypeFunctions.glCInt(sDocIDTemp), Permissions.wfEnumPermissions.wfPermissionReadOnly, sPermissionUserGroup, -1);
                                 if (bSetDocumentsNotSystem)
                                     DataMethods2.glDBUpdate(oClientInfo, "tdDocuments", "SystemDoc=0", "DocumentID=" + DataTypeFunctions.glCInt(sDocIDTemp).ToString());
                             }
@@ -410,7 +410,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                                 {
                                     DocDocumentsT.gbAddDocumentRef(oClientInfo, DataTypeFunctions.glCInt(sDocIDTemp), lContactID, 15);
                                     if (sPermissionUserGroup.bIsNotNullOrEmpty())
-                                        ItemApprovals.gbSetItemApproval(oClientInfo, 6000, DataTypeFunctions.glCInt(sDocIDTemp), Permissions.wfEnumPermissions.wfPermissionReadOnly, sPermissionUserGroup);
+                                        ItemApprovals.gbSetItemApproval(oClientInfo, 6000, DataTypeFunctions.glCInt(sDocIDTemp), Permissions.wfEnumPermissions.wfPermissionReadOnly, sPermissionUserGroup, -1);
                                     if (bSetDocumentsNotSystem)
                                         DataMethods2.glDBUpdate(oClientInfo, "tdDocuments", "SystemDoc=0", "DocumentID=" + DataTypeFunctions.glCInt(sDocIDTemp).ToString());
                                 }

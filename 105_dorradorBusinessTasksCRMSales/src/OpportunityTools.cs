@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
             // Compares the net amount (gross minus tax), converted from the order currency. For
             // example, 1190 gross with 190 tax gives 1000.
             decimal cSum = oOrder.get_Item("OrderSumGross").cValue - oOrder.get_Item("TaxSum").cValue;
-            cSum = Currencies.gcCurrConvert(oClientInfo, cSum, -1, oOrder.get_Item("CurrUnit").sValue, 0, "", 0, true);
+            cSum = Currencies.gcCurrConvert(oClientInfo, cSum, DateTime.Today, oOrder.get_Item("CurrUnit").sValue, 0, "", 0, true);
             
             // When IsSmaller is set, only amounts below the threshold qualify; otherwise only
             // amounts above it. An amount equal to the threshold never qualifies.

@@ -126,15 +126,15 @@ Partial Public Class Planning
 
 			oPlanningAllocationRecordset.Close()
 
-			' FromTask takes both start and end from the bookings. From keeps the start and
-			' moves the end. Through keeps the end and moves the start.
+			' FromTo takes both start and end from the bookings. Forwards keeps the start and
+			' moves the end. Backwards keeps the end and moves the start.
 			Select Case lDirection
-				Case wfEnumPlanningDirection.FromTask
+				Case wfEnumPlanningDirection.FromTo
                        Call glDBUpdate(oClientInfo, "tdResourcePlannings", "StartTime=" & gsDateTime2Sql(dtGetPlanStart()), "PlanningID=" & CStr(mlPlanningID))
                        Call glDBUpdate(oClientInfo, "tdResourcePlannings", "EndTime=" & gsDateTime2Sql(dtGetPlanEnd()), "PlanningID=" & CStr(mlPlanningID))
-                   Case wfEnumPlanningDirection.From
+                   Case wfEnumPlanningDirection.Forwards
                        Call glDBUpdate(oClientInfo, "tdResourcePlannings", "EndTime=" & gsDateTime2Sql(dtGetPlanEnd()), "PlanningID=" & CStr(mlPlanningID))
-                   Case wfEnumPlanningDirection.Through
+                   Case wfEnumPlanningDirection.Backwards
                        Call glDBUpdate(oClientInfo, "tdResourcePlannings", "StartTime=" & gsDateTime2Sql(dtGetPlanStart()), "PlanningID=" & CStr(mlPlanningID))
                End Select
 
@@ -318,7 +318,7 @@ Partial Public Class Planning
 										Dim sAttendeesInvited As String = gsGetDBValue(oClientInfo, "IntAttendeesInvited", "tsTasks", "ResourcePlanningID = " & mlPlanningID)
 
 										If Not sAttendeesInvited = "" AndAlso sAttendeesInvited.IndexOf(sReceipt) > -1 Then
-											mbSendUserAgreementMails(sReceipt, mlPlanningID)
+											mbSendUserAgreementMails(sReceipt, mlPlanningID, lPlanningAllocationID)
 										End If
 
 									End If

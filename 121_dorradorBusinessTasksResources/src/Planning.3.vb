@@ -61,9 +61,9 @@ Partial Public Class Planning
 					'--- Kollisionen rausschmeissen
 					Call Me.bClearLog(Me.moClientInfo, -1, rs.Item("PlanningAllocationID").lValue)
 					' A bound equal to Date.MinValue counts as unset and disables that side of the
-					' check. ForwardBackward checks only when both bounds are set.
+					' check. FromTo checks only when both bounds are set.
 					Select Case Me.lDirection
-						Case wfEnumPlanningDirection.ForwardBackward
+						Case wfEnumPlanningDirection.FromTo
 							If (dtCheckPlanData > Me.dtGetPlanEnd(-1, False) Or
 								 dtCheckPlanData < Me.dtGetPlanStart(-1, False)) And
 								Me.dtGetPlanEnd(-1, False) <> Date.MinValue And
@@ -83,7 +83,7 @@ Partial Public Class Planning
 								Call bAddLog(Me.moClientInfo, sLog, -1, rs.Item("PlanningAllocationID").lValue)
 								bCollusion = True
 							End If
-						Case wfEnumPlanningDirection.Forward
+						Case wfEnumPlanningDirection.Forwards
 							If dtCheckPlanData < Me.dtGetPlanStart(-1, False) And
 								Me.dtGetPlanStart(-1, False) <> Date.MinValue Then
 								Call Me.bSetState(Me.moClientInfo, Planning.wfEnumPlanningState.Collusion, -1, rs.Fields("PlanningAllocationID").lValue)
@@ -91,7 +91,7 @@ Partial Public Class Planning
 								Call bAddLog(Me.moClientInfo, sLog, -1, rs.Item("PlanningAllocationID").lValue)
 								bCollusion = True
 							End If
-						Case wfEnumPlanningDirection.Backward
+						Case wfEnumPlanningDirection.Backwards
 							If dtCheckPlanData > Me.dtGetPlanEnd(-1, False) And
 								Me.dtGetPlanEnd(-1, False) <> Date.MinValue Then
 								Call Me.bSetState(Me.moClientInfo, Planning.wfEnumPlanningState.Collusion, -1, rs.Fields("PlanningAllocationID").lValue)
@@ -289,11 +289,11 @@ Partial Public Class Planning
 						'noch eine Unterscheidung vornehmen, damit die Daten
 						'für den User leichter zu verstehen sind und davon abweichend sind
 						Select Case lState
-							Case Planning.wfEnumPlanningState.Appointment
+							Case Planning.wfEnumPlanningState.Allocated
 								sDesc = Sys.Main.Dictionary.gsTranslate(Me.moClientInfo, "Kalendereintrag")
 							Case Planning.wfEnumPlanningState.Collusion
 								sDesc = Sys.Main.Dictionary.gsTranslate(Me.moClientInfo, "Kollision")
-							Case Planning.wfEnumPlanningState.Draft
+							Case Planning.wfEnumPlanningState.UnderReservation
 								sDesc = Sys.Main.Dictionary.gsTranslate(Me.moClientInfo, "Planentwurf")
 						End Select
 					End If
@@ -402,11 +402,11 @@ Partial Public Class Planning
 						'noch eine Unterscheidung vornehmen, damit die Daten
 						'für den User leichter zu verstehen sind und davon abweichend sind
 						Select Case lState
-							Case Planning.wfEnumPlanningState.Appointment
+							Case Planning.wfEnumPlanningState.Allocated
 								sDesc = Sys.Main.Dictionary.gsTranslate(Me.moClientInfo, "Kalendereintrag")
 							Case Planning.wfEnumPlanningState.Collusion
 								sDesc = Sys.Main.Dictionary.gsTranslate(Me.moClientInfo, "Kollision")
-							Case Planning.wfEnumPlanningState.Draft
+							Case Planning.wfEnumPlanningState.UnderReservation
 								sDesc = Sys.Main.Dictionary.gsTranslate(Me.moClientInfo, "Bitte um Zustimmung")
 						End Select
 					End If

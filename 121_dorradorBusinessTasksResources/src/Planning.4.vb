@@ -516,13 +516,12 @@ Partial Public Class Planning
 		'------------------------------
 		Try
 			'Neue Planung anlegen
-			lNewPlanID = ToolFunctions.glCreatePlanning(moClientInfo:=moClientInfo, _
-																					sDesc:=sDesc, _
+			lNewPlanID = ToolFunctions.glCreatePlanning(oClientInfo:=moClientInfo, _
+																					sPlanningDesc:=sDesc, _
 																					lPlanningTypeID:=mlPlanningTypeID, _
 																					lEntityMasterID:=-1, _
-																					dtStart:=dtGetPlanStart(-1, False), _
-																					dtEnd:=dtGetPlanEnd(-1, False), _
-																					sLog:="")
+																					dtFrom:=dtGetPlanStart(-1, False), _
+																					dtTo:=dtGetPlanEnd(-1, False))
 
 			' Allocations are copied one insert at a time. A failure midway leaves the new
 			' plan holding only the rows inserted so far.

@@ -114,7 +114,7 @@ Partial Public Class Planning
                                             "' " & _
                                             " COLSPAN=" & IIf(lTargetMonth = 0, oMonth.glDaysInMonth - dtDayStartDate.Day + 1, oMonth.glDaysInMonth) & ">")
 
-                        sbHTML.bAppend(DataFunctions.gsGetMonthDesc(oClientinfo, 0, False, dtDayStartDate))
+                        sbHTML.bAppend(FrontendSystem.Calendar.DataFunctions.gsGetMonthDesc(oClientinfo, 0, False, dtDayStartDate))
 
                         sbHTML.bAppend("</TD>")
 
@@ -133,7 +133,7 @@ Partial Public Class Planning
                                             "' " & _
                                             " COLSPAN=" & mlGetWeeksOfMonth(dtDayStartDate) & ">")
 
-                        sbHTML.bAppend(DataFunctions.gsGetMonthDesc(oClientinfo, 0, False, dtDayStartDate))
+                        sbHTML.bAppend(FrontendSystem.Calendar.DataFunctions.gsGetMonthDesc(oClientinfo, 0, False, dtDayStartDate))
 
                         sbHTML.bAppend("</TD>")
 
@@ -210,7 +210,7 @@ Partial Public Class Planning
 
                     sbHTML.bAppend(" >")
 
-                    sbHTML.bAppend(DataFunctions.gsGetMonthDesc(oClientinfo, 0, False, dtDayStartDate))
+                    sbHTML.bAppend(FrontendSystem.Calendar.DataFunctions.gsGetMonthDesc(oClientinfo, 0, False, dtDayStartDate))
 
                     sbHTML.bAppend("</TD>")
 
@@ -239,7 +239,7 @@ Partial Public Class Planning
             ' Day names appear only in the day view. In the week and month views these cells stay
             ' empty and carry only the colour from sDayColor.
             If lInterval = ToolFunctions.wfEnumViewInterval.day Then
-                sbHTML.bAppend(DataFunctions.gsGetDayDesc(oClientinfo, 0, True, dtDayStartDate))
+                sbHTML.bAppend(FrontendSystem.Calendar.DataFunctions.gsGetDayDesc(oClientinfo, 0, True, dtDayStartDate))
             End If
             sbHTML.bAppend("</TD>")
 

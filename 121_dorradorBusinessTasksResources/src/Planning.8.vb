@@ -95,7 +95,7 @@ Partial Public Class Planning
              vbCrLf &
              "<Text>" & XmlFunctions.gsXMLEncode(DataMethods.gsGetDBValue(oClientInfo, "PlanningDesc", "tdResourcePlannings",
                                                       "PlanningID=" & lPlanningID, "",
-                                                      PublicEnums.wfEnumDataSources.wfDataSourceData)) &
+                                                      Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) &
              "</Text>" &
              vbCrLf
 

@@ -406,7 +406,7 @@ Partial Public Class Planning
             ' after the current user's description has been appended. The result is cut to 200
             ' characters.
             oMember.Prop("TaskDesc") = StringFunctions.Left(StringFunctions.Replace(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Termin:$1 abgelehnt von") & " " & dorrador.Sys.Main.User.gsGetUserDesc(oClientInfo), "$1", sTaskDesc), 200)
-            oMember.Prop("TaskType") = wfEnumTasktypes.wfTasktypeAppointment
+            oMember.Prop("TaskType") = General.enumTaskType.Automatic
             ' The command links the notice back to the original task. For example, task 42
             ' gives "Appointments;42".
             oMember.Prop("TaskCommand") = "Appointments" & ";" & lTaskID
@@ -421,7 +421,7 @@ Partial Public Class Planning
             oMember.Prop("TaskTimeFrom") = Date.Now.Hour & ":" & Date.Now.Minute & ":00"
             oMember.Prop("TaskTimeTo") = Date.Now.Hour & ":" & Date.Now.Minute & ":00"
             oMember.Prop("TaskDone") = 0
-            oTask.glSave(oClientInfo)
+            oTask.glSave(oClientInfo, False)
         End If
 
 

@@ -1728,7 +1728,7 @@ Public Class Resource
     End Function
 
     Private Function mlGetWeeksOfMonth(ByVal dt As Date) As Integer
-        Return glGetWeeksOfMonth(Day(dt), Year(dt))
+        Return glGetWeeksOfMonth(dt.Month, Year(dt))
     End Function
 
     Public Function gsGetSubResources(Optional ByVal lResourceID As Integer = -1) As String

@@ -40,7 +40,7 @@ Public Class ResourceGroup
     If rs.EOF Then
       Return False
     End If
-    gbInit(moMember, rs)
+    DynamicObjectTools.gbInit(moMember, rs)
     Return True
 
   End Function

@@ -37,7 +37,7 @@ Partial Public Class ToolFunctions
 
                 ' Muss der Letzte oder nur eine Minute verfügbar sein ?
                 Select Case oPlanning.lDirection
-                    Case Planning.wfEnumPlanningDirection.backward
+                    Case Planning.wfEnumPlanningDirection.Backwards
                         rs.Item("ToTime").Value = Date.MinValue
                     Case Planning.wfEnumPlanningDirection.forwards
                         rs.Item("FromTime").Value = Date.MinValue

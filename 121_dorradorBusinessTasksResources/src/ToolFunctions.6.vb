@@ -15,12 +15,12 @@ Partial Public Class ToolFunctions
 
         ' If a position with this description exists, its stored name is returned instead of
         ' the new abbreviation.
-        If DataMethods.gbDBExists(oClientInfo, "ContactPositionName", "tdContactPositions", "ContactPositionDesc=" & DataTools.gsStr2Sql(sContent), PublicEnums.wfEnumDataSources.wfDataSourceData) Then
-            sAbb = DataMethods.gsGetDBValue(oClientInfo, "ContactPositionName", "tdContactPositions", "ContactPositionDesc=" & DataTools.gsStr2Sql(sMsg), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+        If DataMethods.gbDBExists(oClientInfo, "ContactPositionName", "tdContactPositions", "ContactPositionDesc=" & DataTools.gsStr2Sql(sContent), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
+            sAbb = DataMethods.gsGetDBValue(oClientInfo, "ContactPositionName", "tdContactPositions", "ContactPositionDesc=" & DataTools.gsStr2Sql(sMsg), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Else
             ' A new row is inserted only when the 10-character name is still free. Otherwise
             ' the abbreviation is returned without inserting anything.
-            If Not DataMethods.gbDBExists(oClientInfo, "ContactPositionName", "tdContactPositions", "ContactPositionName=" & DataTools.gsStr2Sql(sAbb), PublicEnums.wfEnumDataSources.wfDataSourceData) Then
+            If Not DataMethods.gbDBExists(oClientInfo, "ContactPositionName", "tdContactPositions", "ContactPositionName=" & DataTools.gsStr2Sql(sAbb), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
                 Dim sSQL As String
 
                 sSQL = "Insert Into tdContactPositions(ContactPositionName,ContactPositionDesc) Values(" & DataTools.gsStr2Sql(sAbb) & "," & DataTools.gsStr2Sql(sMsg) & ")"
@@ -35,7 +35,7 @@ Partial Public Class ToolFunctions
         ' check is skipped and "OK" is returned.
         Dim lDoubleCheckID As Integer = 1000
 
-        If Not DataMethods.gbDBExists(oClientInfo, "EntityID", "tsDoubleCheckFields", "EntityID=" & lDoubleCheckID, PublicEnums.wfEnumDataSources.wfDataSourceData) Then Return "OK"
+        If Not DataMethods.gbDBExists(oClientInfo, "EntityID", "tsDoubleCheckFields", "EntityID=" & lDoubleCheckID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then Return "OK"
 
         Dim oWfUser As New Sys.Tools.DynamicObject
 
@@ -183,15 +183,15 @@ Partial Public Class ToolFunctions
         Dim sWhere As String = "TaskID=" & Sys.Tools.DataTypeFunctions.glCInt(sTaskID)
         ' Returns -1 when the task is missing or has no planning. That skips all planning and
         ' allocation cleanup below.
-        Dim lPlanID As Integer = DataMethods.glGetDBValue(oClientInfo, "ResourcePlanningID", "tsTasks", sWhere, -1, PublicEnums.wfEnumDataSources.wfDataSourceData)
+        Dim lPlanID As Integer = DataMethods.glGetDBValue(oClientInfo, "ResourcePlanningID", "tsTasks", sWhere, -1, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         ' Failures while mailing attendees are logged and the error state is cleared, so the
         ' task and its planning data are deleted even when no mail went out.
         Try
 
             Dim sFilterKey As String = "$;$"
-            Dim sExternalAttendees As String = DataMethods.gsGetDBValue(oClientInfo, "ExtAttendeesInvited", "tsTasks", sWhere, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
-            Dim sInternalAttendees As String = DataMethods.gsGetDBValue(oClientInfo, "IntAttendeesInvited", "tsTasks", sWhere, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+            Dim sExternalAttendees As String = DataMethods.gsGetDBValue(oClientInfo, "ExtAttendeesInvited", "tsTasks", sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+            Dim sInternalAttendees As String = DataMethods.gsGetDBValue(oClientInfo, "IntAttendeesInvited", "tsTasks", sWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             If sExternalAttendees <> "" OrElse sInternalAttendees <> "" Then
                 Dim oPlanning As New Planning

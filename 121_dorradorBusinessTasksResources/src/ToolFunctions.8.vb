@@ -308,7 +308,7 @@ Partial Public Class ToolFunctions
       Return lTimeModelID
 
     Catch ex As Exception
-      oClientinfo.LogSysEvent("Error in wfResources.Toolfunctions.glImportTimeModelXML:" & Sys.Tools.vbCrLf() & ex.Message)
+      oClientinfo.LogSysEvent("Error in wfResources.Toolfunctions.glImportTimeModelXML:" & vbCrLf & ex.Message)
     End Try
 
   End Function
@@ -519,7 +519,7 @@ Partial Public Class ToolFunctions
       Return minResID
 
     Catch ex As Exception
-      oClientinfo.LogSysEvent("Error in wfResources.Toolfunctions.glGetResourceGroupScoring:" & Sys.Tools.vbCrLf() & ex.Message)
+      oClientinfo.LogSysEvent("Error in wfResources.Toolfunctions.glGetResourceGroupScoring:" & vbCrLf & ex.Message)
       Throw ex
     End Try
   End Function
@@ -596,7 +596,7 @@ Partial Public Class ToolFunctions
       'dtResult contains mostearly date
       Return res
     Catch ex As Exception
-      oClientinfo.LogSysEvent("Error in wfResources.ToolFunctions.glGetResourceGroupScoring:" & Sys.Tools.vbCrLf() & ex.Message)
+      oClientinfo.LogSysEvent("Error in wfResources.ToolFunctions.glGetResourceGroupScoring:" & vbCrLf & ex.Message)
       Throw ex
     End Try
   End Function

@@ -632,7 +632,7 @@ Partial Public Class ToolFunctions
             sSQLWhere = ""
 
             ' Struktur in Tabelle übertragen
-            Call gbBuildInsertExpression(oClientInfo, oTaskSeries.oMember, rs, "", sSQLFields, sSQLWhere)
+            Call DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oTaskSeries.oMember, rs, "", sSQLFields, sSQLWhere)
             rs.Close()
 
             ' Löschen nur zur sicherheit
@@ -647,7 +647,7 @@ Partial Public Class ToolFunctions
 
             ' Saved last, so the appointment only gets the new TaskSeriesID after its series row
             ' exists.
-            oTaskSeries.glSave(oClientInfo, True)
+            oTaskSeries.glSave(oClientInfo, True, False)
 
         End If
 

@@ -85,22 +85,22 @@ Partial Public Class Planning
                     sWhere = " PlanningAllocationID = " & rs("PlanningAllocationID").lValue & " AND PlanningID=" & mlPlanningID
 
                     ' The direction is read once before the loop and applies to every row.
-                    ' Reverse counts forward from the plan start and writes ToTime. Forward
+                    ' Forwards counts forward from the plan start and writes ToTime. Backwards
                     ' counts backward from the plan end and writes FromTime. Any other
                     ' direction changes nothing.
                     Select Case lOldDirection
-                        Case wfEnumPlanningDirection.Reverse
+                        Case wfEnumPlanningDirection.Forwards
                             dtResult = dtGetPlanningDate(rs("PlanningAllocationID").lValue, dtToFromOrg, rs("Amount").sValue, rs("MaxUsage").sValue)
                             sSQL = "UPDATE tdResourcePlanningAllocation SET ToTime =" & gsDateTime2Sql(dtResult) & " WHERE " & sWhere
                             Call glDBExecute(moClientInfo, sSQL)
-                        Case wfEnumPlanningDirection.Forward
+                        Case wfEnumPlanningDirection.Backwards
                             dtResult = dtGetPlanningDate(rs("PlanningAllocationID").lValue, dtFromToOrg, rs("Amount").sValue, rs("MaxUsage").sValue, , False)
                             sSQL = "UPDATE tdResourcePlanningAllocation SET FromTime =" & gsDateTime2Sql(dtResult) & " WHERE " & sWhere
                             Call glDBExecute(moClientInfo, sSQL)
-                        ' Same calculation as Reverse, but ToTime is written only when the
+                        ' Same calculation as Forwards, but ToTime is written only when the
                         ' result does not pass the plan end. Otherwise the row is marked as a
                         ' collision, ToTime keeps its old value, and the overrun is logged.
-                        Case wfEnumPlanningDirection.ForwardOptimize
+                        Case wfEnumPlanningDirection.FromTo
                             dtResult = dtGetPlanningDate(rs("PlanningAllocationID").lValue, dtToFromOrg, rs("Amount").sValue, rs("MaxUsage").sValue)
                             sSQL = "UPDATE tdResourcePlanningAllocation SET ToTime =" & gsDateTime2Sql(dtResult) & " WHERE " & sWhere
                             If dtResult > dtFromToOrg Then
@@ -207,7 +207,7 @@ Partial Public Class Planning
                         sValue = gsDateTime2Sql(Value)
                     Case wfEnumDataTypes.wfDataTypeLong
                         sValue = gsCStr(glCInt(Value))
-                    Case wfEnumDataTypes.wfDataTypeDouble
+                    Case wfEnumDataTypes.wfTypeDouble
                         ' Val reads only up to the first character it cannot parse and uses a
                         ' period as decimal sign, so "12,5" becomes 12.
                         sValue = gsCStr(Val(Value))
@@ -235,11 +235,11 @@ Partial Public Class Planning
                     sDesc = "eingetragen"
                 Case wfEnumPlanningState.Collusion
                     sDesc = "Kollision"
-                Case wfEnumPlanningState.CollusionCause
+                Case wfEnumPlanningState.CollusionMaster
                     sDesc = "Kollisionsursache"
-                Case wfEnumPlanningState.Changed
+                Case wfEnumPlanningState.Modified
                     sDesc = "geändert"
-                Case wfEnumPlanningState.Possible
+                Case wfEnumPlanningState.Planned
                     sDesc = "möglich"
             End Select
             sDesc = gsTranslate(moClientInfo, sDesc)

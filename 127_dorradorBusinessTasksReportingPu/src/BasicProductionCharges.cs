@@ -86,7 +86,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             string sClause, sFields, sTables;
             int lResultID;
             
-            int PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.e_ciProducts);
+            int PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             sFields = " pm.ProductID AS EntityProducts, pm.ProductNumber, pm.Matchcode, " +
                 " cm.ChargeNumber, bpo.DeliveryDate, bpo.OrderID AS hiddenBasicProductionOrders, " +
@@ -172,7 +172,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 
             if (lCount > 0)
             {
-                int PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.e_ciProducts);
+                int PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // Rounds up to whole pages: 51 rows at a page size of 50 gives (51 - 1) / 50 + 1 =
                 // 2.
                 return (lCount - 1) / PageSize + 1;

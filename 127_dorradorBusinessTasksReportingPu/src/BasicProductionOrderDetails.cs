@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 
             // Only the sub-caption is answered; any other info string request returns an empty
             // string.
-            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.e_sRptCaptionSub)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // The group value is the ResultID of the current group, so the subtitle is built
                 // per production result; a missing or non-numeric value becomes a number via
@@ -125,7 +125,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
         {
             Recordset rsRptBody;
             string sClause, sFields, sTables;
-            int PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.e_ciProducts);
+            int PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // RptGroupNum carries the ResultID, which comes back as RptGroupValue in
             // gsGetRptInfoString to build each group's subtitle.
@@ -212,7 +212,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 
             if (lCount > 0)
             {
-                int PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.e_ciProducts);
+                int PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // Rounds up to whole pages: with 101 rows and a page size of 50, (101 - 1) / 50 +
                 // 1 gives 3 pages.
                 return (lCount - 1) / PageSize + 1;

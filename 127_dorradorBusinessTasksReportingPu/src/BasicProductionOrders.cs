@@ -85,7 +85,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
         {
             Recordset rsRptBody;
             string sClause, sFields, sTables;
-            int PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.e_ciProducts);
+            int PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // The column order here must match the header columns in goGetRptHeader; the Entity
             // aliases carry IDs for the product and order rather than being shown as text.
@@ -167,7 +167,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 
             if (lCount > 0)
             {
-                int PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.e_ciProducts);
+                int PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // Rounds up to whole pages, e.g. 120 rows at a page size of 50 gives (120 - 1) /
                 // 50 + 1 = 3.
                 return (lCount - 1) / PageSize + 1;

@@ -128,7 +128,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             int lLastResultPosID = -1;
             bool bShowWarehouseStock = ReportingTools.gbSettingShowCol(oClientInfo, "BasicProductionResults", "Lagerbestände");
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeDefault); ;
+            lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting); ;
 
             // WarehouseStock is an empty placeholder filled per row afterwards; the hidden columns
             // carry keys for that loop and are not meant for display.
@@ -211,7 +211,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             lCount = DataMethods.glGetDBCount(oClientInfo, sTables, msGetClause(oClientInfo, sParams), "*", wfEnumDataSources.wfDataSourceData);
             if (lCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeDefault); ;
+                lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting); ;
                 // Ceiling division, e.g. 101 rows with page size 50 gives (100/50)+1 = 3 pages.
                 return (lCount - 1) / lPageSize + 1;
             }

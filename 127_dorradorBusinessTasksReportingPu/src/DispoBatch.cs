@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 			bool bCompare;
 			int lPageSize;
 			bCompare = XmlFunctions.gsGetXMLText(sParams, "chkCompare", "").bIsNotNullOrEmpty();
-			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.psReport);
+			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			sSQL = "SELECT PPB.BatchID as RptGroupBatch,P.ProductID AS EntityProducts,P.ProductNumber,P.Matchcode,  PP.DeliveryDate,PP.Quantity,PP.Unit,PP.SupplierID AS EntitySuppliers,SUP.SupplierNumber,ADR.Matchcode [MatchcodeSUP],PP.CurrUnit AS hiddenCurUnit, PP.HasVariants AS hiddenVariants, PP.ProposalID AS hiddenProposalID, ";
 			if (bCompare)
 			{
@@ -220,7 +220,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 			lRecords = DataMethods.glGetDBCount(oClientInfo, sTable, msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lRecords > 0)
 			{
-				lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.psReport);
+				lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				// Ceiling division, for example 101 records with a page size of 50 gives
 				// (100/50)+1 = 3 pages.
 				return (lRecords-1) / lPageSize + 1;

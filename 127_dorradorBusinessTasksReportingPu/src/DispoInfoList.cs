@@ -40,7 +40,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
       return s;
     }
 
-    public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+    public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
     {
       string s = "";
       string sDescription;
@@ -49,7 +49,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
       bool bWithoutStockLocks;
       decimal cWarehouseStockDispo = 0;
 
-      if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfInfo_CurrentGroup)
+      if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
       {
         lProduct = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
 
@@ -105,29 +105,29 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 
       if (lNoGrouping)
       {
-        oRptHdr.gAddItem("50", "Artikelnr.", PublicEnums.wfEnumAligns.wfAlign_Left);
-        oRptHdr.gAddItem("150", "Kurzbez.", PublicEnums.wfEnumAligns.wfAlign_Left);
+        oRptHdr.gAddItem("50", "Artikelnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Left);
+        oRptHdr.gAddItem("150", "Kurzbez.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Left);
       }
 
-      if (lDispoInfoDetail == 3) oRptHdr.gAddItem("50", "KW", PublicEnums.wfEnumAligns.wfAlign_Left);
-      else oRptHdr.gAddItem("50", "Datum", PublicEnums.wfEnumAligns.wfAlign_Left);
+      if (lDispoInfoDetail == 3) oRptHdr.gAddItem("50", "KW", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Left);
+      else oRptHdr.gAddItem("50", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Left);
 
-      oRptHdr.gAddItem("50", "Bewegungsart", PublicEnums.wfEnumAligns.wfAlign_Left);
+      oRptHdr.gAddItem("50", "Bewegungsart", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Left);
 
       if (lDispoInfoDetail == -1)
       {
-        oRptHdr.gAddItem("70", "Belegnr.", PublicEnums.wfEnumAligns.wfAlign_Left);
-        oRptHdr.gAddItem("40", "Lief/Kundennr.", PublicEnums.wfEnumAligns.wfAlign_Left);
-        oRptHdr.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfAlign_Left);
+        oRptHdr.gAddItem("70", "Belegnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Left);
+        oRptHdr.gAddItem("40", "Lief/Kundennr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Left);
+        oRptHdr.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Left);
       }
 
-      if (lWithVariants) oRptHdr.gAddItem("120", "Variante", PublicEnums.wfEnumAligns.wfAlign_Left);
+      if (lWithVariants) oRptHdr.gAddItem("120", "Variante", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Left);
 
       // The quantity column takes the remaining width unless the order detail columns, one of
       // which already uses "*", are shown.
-      oRptHdr.gAddItem((lDispoInfoDetail == -1) ? "70" : "*", "Menge", PublicEnums.wfEnumAligns.wfAlign_Right);
-      oRptHdr.gAddItem("40", "ME", PublicEnums.wfEnumAligns.wfAlign_Left);
-      oRptHdr.gAddItem("50", "Bestand", PublicEnums.wfEnumAligns.wfAlign_Right);
+      oRptHdr.gAddItem((lDispoInfoDetail == -1) ? "70" : "*", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
+      oRptHdr.gAddItem("40", "ME", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Left);
+      oRptHdr.gAddItem("50", "Bestand", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
 
       // --- Events auslösen ---
       string sReport = XmlFunctions.gsGetXMLText(sParams, "Report");

@@ -22,7 +22,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             return sRetVal;
         }
 
-        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString) 
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString) 
         {
             string sRetVal = "";
             int lBatch;
@@ -46,17 +46,17 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             clsRptHeader oRetVal = new clsRptHeader();
             // Column order must match the SELECT order in grsGetRptBody, including the PPS column
             // that is added only under the same licence check.
-            oRetVal.gAddItem("50", "ArtikelNr.", PublicEnums.wfEnumAligns.taL, "", 0);
-            oRetVal.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.taL, "", 0);
-            oRetVal.gAddItem("50", "Lagerbestand", PublicEnums.wfEnumAligns.taR, "", 4);
-            oRetVal.gAddItem("50", "Meldebestand", PublicEnums.wfEnumAligns.taR, "", 4);
-			oRetVal.gAddItem("80", "Verkaufsbeleg", PublicEnums.wfEnumAligns.taL, "", 0);
+            oRetVal.gAddItem("50", "ArtikelNr.", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
+            oRetVal.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
+            oRetVal.gAddItem("50", "Lagerbestand", wfIRptInterface.PublicEnums.wfEnumAligns.taR, "", 4);
+            oRetVal.gAddItem("50", "Meldebestand", wfIRptInterface.PublicEnums.wfEnumAligns.taR, "", 4);
+			oRetVal.gAddItem("80", "Verkaufsbeleg", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
 			//PPS Spalten nur anzeigen falls PPS lizensiert ist
 			if (Editions.gbCheckDBEditions(oClientInfo, "PPS"))
-				oRetVal.gAddItem("80", "Produktionsauftrag", PublicEnums.wfEnumAligns.taL, "", 0);
-			oRetVal.gAddItem("50", "Referenzmenge", PublicEnums.wfEnumAligns.taR, "", 4);
-            oRetVal.gAddItem("50", "Dispomenge", PublicEnums.wfEnumAligns.taR, "", 4);
-            oRetVal.gAddItem("50", "ME", PublicEnums.wfEnumAligns.taR, "", 0);
+				oRetVal.gAddItem("80", "Produktionsauftrag", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
+			oRetVal.gAddItem("50", "Referenzmenge", wfIRptInterface.PublicEnums.wfEnumAligns.taR, "", 4);
+            oRetVal.gAddItem("50", "Dispomenge", wfIRptInterface.PublicEnums.wfEnumAligns.taR, "", 4);
+            oRetVal.gAddItem("50", "ME", wfIRptInterface.PublicEnums.wfEnumAligns.taR, "", 0);
             oRetVal.gbTranslateDescriptions(oClientInfo, "", "*");
             return oRetVal;
         }
@@ -72,7 +72,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 			var blnPPSLizenz = Editions.gbCheckDBEditions(oClientInfo, "PPS");
 
 			//PageSize auslesen
-			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.rgPRINT);
+			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			//SQL zusammenstellen
 			//.....SELECT
@@ -242,7 +242,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             if (lRecCount > 0)
             {
                 //PageSize auslesen
-                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.rgPRINT);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 //Datensätze dividieren
                 return (lRecCount - 1) / lPageSize + 1;
             }

@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             return sRetVal;
         }
 
-        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString) 
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString) 
         {
             string sRetVal = "";
             int lBatch;
@@ -69,29 +69,29 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             //Wenn Details angehängt wurde eine andere Aufstellung wählen
             if (XmlFunctions.gsGetXMLText(sParams, "chkPositions").bIsNotNullOrEmpty())
             {
-                oRetVal.gAddItem("50", "Artikelnr.", PublicEnums.wfEnumAligns.taL, "", 0);
-                oRetVal.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.taL, "", 0);
-                oRetVal.gAddItem("50", "Termin", PublicEnums.wfEnumAligns.taL, "", 0);
-                oRetVal.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.taR, "", 0);
-                oRetVal.gAddItem("40", "ME", PublicEnums.wfEnumAligns.taL, "", 0);
-                oRetVal.gAddItem("50", "Einzelpreis", PublicEnums.wfEnumAligns.taR, "", 0);
-                oRetVal.gAddItem("50", "Wkz", PublicEnums.wfEnumAligns.taL, "", 0);
+                oRetVal.gAddItem("50", "Artikelnr.", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
+                oRetVal.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
+                oRetVal.gAddItem("50", "Termin", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
+                oRetVal.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.taR, "", 0);
+                oRetVal.gAddItem("40", "ME", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
+                oRetVal.gAddItem("50", "Einzelpreis", wfIRptInterface.PublicEnums.wfEnumAligns.taR, "", 0);
+                oRetVal.gAddItem("50", "Wkz", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
             }
             else
             {
-                oRetVal.gAddItem("50", "Datum", PublicEnums.wfEnumAligns.taL, "", 0);
-                oRetVal.gAddItem("50", "Belegnummer", PublicEnums.wfEnumAligns.taL, "", 0);
-                oRetVal.gAddItem("50", "Lieferant", PublicEnums.wfEnumAligns.taL, "", 0);
-                oRetVal.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.taL, "", 0);
-                oRetVal.gAddItem("70", "Bruttobetrag", PublicEnums.wfEnumAligns.taR, "", 0);
-                oRetVal.gAddItem("50", "Wkz", PublicEnums.wfEnumAligns.taL, "", 0);
+                oRetVal.gAddItem("50", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
+                oRetVal.gAddItem("50", "Belegnummer", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
+                oRetVal.gAddItem("50", "Lieferant", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
+                oRetVal.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
+                oRetVal.gAddItem("70", "Bruttobetrag", wfIRptInterface.PublicEnums.wfEnumAligns.taR, "", 0);
+                oRetVal.gAddItem("50", "Wkz", wfIRptInterface.PublicEnums.wfEnumAligns.taL, "", 0);
             };
 
             oRetVal.gbTranslateDescriptions(oClientInfo, "", "*");
 
             // Added after translating the other headers so the currency unit in this caption is
             // not passed through translation again.
-            oRetVal.gAddItem("80", Dictionary.gsTranslate(oClientInfo, "Wert") + "(" + Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")", PublicEnums.wfEnumAligns.taR, "", 0);
+            oRetVal.gAddItem("80", Dictionary.gsTranslate(oClientInfo, "Wert") + "(" + Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")", wfIRptInterface.PublicEnums.wfEnumAligns.taR, "", 0);
 
             return oRetVal;
         }
@@ -109,7 +109,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             string sCurrUnit;
 
 			//PageSize auslesen
-			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.rgPRINT);
+			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			//Wenn Details vorhanden sind
 			if (XmlFunctions.gsGetXMLText(sParams, "chkPositions").bIsNotNullOrEmpty())
@@ -281,7 +281,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             if (lRecCount > 0)
             {
                 //PageSize auslesen
-                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.rgPRINT);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 //Datensätze dividieren
                 return (lRecCount - 1) / lPageSize + 1;
             }

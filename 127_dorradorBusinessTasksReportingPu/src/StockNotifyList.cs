@@ -77,7 +77,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             string sFields, sClause, sTables, sOrder = string.Empty;
             int lPageSize;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeDefault);
+            lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 
             // The first value greater than zero wins; a setting of 0 at one level falls through to
             // the next, and only the product level is returned as it stands.
@@ -147,7 +147,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             lCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", wfEnumDataSources.wfDataSourceData);
             if (lCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeDefault);
+                lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
                 // Ceiling division as in the other report; 0 rows stays 0 pages.
                 lCount = (lCount - 1) / lPageSize + 1;
             }

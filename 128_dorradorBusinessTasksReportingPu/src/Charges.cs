@@ -66,7 +66,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
             bPrintName = XmlFunctions.gsGetXMLText(sParams, "chkShowName").bIsNotNullOrEmpty();
 
             // Seitengroesse
-            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.enumPageSizeScreen);
+            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // Tabelle
             sTables = msTables(oClientInfo, sParams);
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
             int lPageSize, lCount;
 
 
-            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.enumPageSizeScreen);
+            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             lCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, msTables(oClientInfo, sParams),
                         msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);

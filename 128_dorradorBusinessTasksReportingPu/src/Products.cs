@@ -102,7 +102,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
 
 
 			// Seitengroesse
-			sPageSize = Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.enumPageSizeScreen));
+			sPageSize = Convert.ToString(Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 			
 			// Recordset direkt liefern
 			sSQL = "SELECT h.PurchaseDate, t.TypeInitials, h.OrderID AS EntityPurchaseOrders, h.OrderNumber, o.ReferenceOrderNumber,";
@@ -160,7 +160,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
 
             int lPageSize, lCount;
 
-            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.enumPageSizeScreen);
+            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             lCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, 
 					" tdStatPurchaseOrderHistory AS h " +

@@ -56,7 +56,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
             Recordset oRs;
             // Body and page count both read the same report page size, so page numbers line up
             // with the count returned by glGetRptPageCount.
-            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.tqRpt));
+            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
             string sTables;
             string sFields;
             string sOrderBy;
@@ -93,7 +93,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
         //Bestimme Anzahl zu druckender Seiten
         int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.tqRpt);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // Counts over the same tables and clause as the body, so the page count matches the
             // rows the body pages through.
             int lZahl = DataMethods.glGetDBCount(oClientInfo, msTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams));

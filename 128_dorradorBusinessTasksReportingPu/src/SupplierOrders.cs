@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
         Recordset IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
             Recordset oRs;
-            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.tqRpt));
+            string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
             string sSql;
             string sOrderBy;
 
@@ -125,7 +125,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
         //Bestimme Anzahl zu druckender Seiten
         int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.tqRpt);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // This FROM part must stay in step with the body's joins, or the page count drifts
             // from the rows.
             int lZahl = DataMethods.glGetDBCount(oClientInfo, " tdStatPurchaseOrderHistory AS h " + 

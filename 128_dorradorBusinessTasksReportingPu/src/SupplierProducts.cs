@@ -88,7 +88,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
         {
             Recordset rsResult;
             string sSql;
-            var lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeUserDialog);
+            var lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             var sSupplierExt = XmlFunctions.gsGetXMLText(sParams, "txtSupplierExt", "");
 
@@ -182,7 +182,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
         /// <returns>Anzahl der Protokollseiten des Reports</returns>
         int wfIRptInterface.IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            var lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfPageSizeUserDialog);
+            var lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             var sSql = " tdStatPurchaseOrderHistory AS h WITH (NOLOCK) " +
                 "   INNER JOIN tdStatPurchaseOrderPosHistory AS hp WITH (NOLOCK) ON h.OrderID = hp.OrderID " +
                 "  INNER JOIN tdProducts AS p WITH (NOLOCK) ON hp.ProductID = p.ProductID " +

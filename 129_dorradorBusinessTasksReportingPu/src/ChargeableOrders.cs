@@ -39,7 +39,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             string sClause;
             string sReturn = "";
 
-            if (nInfoString == RptEnums.wfEnumRptInfoStrings.nRptInfoValueText)
+            if (nInfoString == RptEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
                 {
                 sClause = "SELECT tdPurchaseOrders.BookingDate, tdPurchaseOrders.OrderTypeDesc, " +
                     "tdPurchaseOrders.OrderNumber, tdPurchaseOrders.SupplierNumber, tdPurchaseOrders.Matchcode, tdProjects.ProjectNumber " +
@@ -104,7 +104,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             bool bItem = (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode") == "2");
             decimal QuantityTemp = 0;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.lScreenList);
+            lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
             sCurrency = XmlFunctions.gsGetXMLText(sParams, "cboCurrency");
             sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
@@ -323,7 +323,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             lRecords = DataTypeFunctions.glCInt(rs.get_Fields(0).Value);
             if (lRecords > 0)
                 {
-                lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.lScreenList);
+                lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
                 return ((lRecords - 1) / lPageSize) + 1;
                 }
             else

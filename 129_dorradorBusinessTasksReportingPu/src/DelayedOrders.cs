@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             bWWSAllowed = Permissions.Editions.gbCheckUserEditions(oClientInfo, "WWS");
             // RptGroupValue carries the OrderID of the group being rendered, so each query here
             // reads exactly one order header.
-            if (nInfoString == Enums.wfEnumRptInfoStrings.INFOSTR_BODY_ENTITY1)
+            if (nInfoString == Enums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // With the WWS edition the group line also shows project, representative, order
                 // delivery date and clerk. Project and representative are left joins, so they may
@@ -159,7 +159,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             bool bShowMainVariants;
             dMenge = 0M;
             bool bNoGrouping = Tools.DataTypeFunctions.gbCBool(Xml.XmlFunctions.gsGetXMLText(sParams, "chkNoGrouping", ""));
-            lPageSize = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeTable);
+            lPageSize = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sCurrency = Xml.XmlFunctions.gsGetXMLText(sParams, "cboCurrency", "");
             sMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
             if (Permissions.Editions.gbCheckUserEditions(oClientInfo, "WWS"))
@@ -421,7 +421,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             int lCnt = Tools.DataTypeFunctions.glCInt(oRec.get_Fields(0).Value);
             if (lCnt > 0)
             {
-                int lPageSize = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeTable);
+                int lPageSize = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // Rounds up to whole pages. For example, 101 lines with a page size of 50 give
                 // (100 / 50) + 1 = 3 pages.
                 return ((lCnt - 1) / lPageSize) + 1;

@@ -1,9 +1,9 @@
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
-using dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
+using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.PublicEnums;
+using static dorrador.Sys.Main.PublicEnums;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             string sCurrencyUnit;
             string sSQL;
 
-            int lLinesOnPage = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReport);
+            int lLinesOnPage = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             sCurrencyUnit = XmlFunctions.gsGetXMLText(sParams, "cboCurrency");
             sSQL = "SELECT tdPurchaseOrders.OrderID AS "
                 + "EntityPurchaseOrders, tdPurchaseOrders.OrderNumber, "
@@ -184,7 +184,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             if (lCount > 0)
             {
                 // Anzahl Datensätze auf Seiten verteilen:
-                lLinesOnPage = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReport);
+                lLinesOnPage = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
                 return (lCount - 1) / lLinesOnPage + 1; // Aufrunden!
             }
             else

@@ -47,18 +47,18 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
 			// Column order here has to follow the visible column order of the body query; hidden*
 			// columns get no header.
-			header.gAddItem("50", "Belegnr.", PublicEnums.wfEnumAligns.WFALIGNNONE, "");
+			header.gAddItem("50", "Belegnr.", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNNONE, "");
 			if (bWWS == true) 
 			{
-				header.gAddItem("30", "Projektnr.", PublicEnums.wfEnumAligns.WFALIGNNONE, "");
-				header.gAddItem("30", "Belegart", PublicEnums.wfEnumAligns.WFALIGNNONE, "");
+				header.gAddItem("30", "Projektnr.", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNNONE, "");
+				header.gAddItem("30", "Belegart", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNNONE, "");
 			}
-			header.gAddItem("50", "Datum", PublicEnums.wfEnumAligns.WFALIGNNONE, "");
-			header.gAddItem("50", "Lieferantennr.", PublicEnums.wfEnumAligns.WFALIGNNONE, "");
-			header.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.WFALIGNNONE, "");
-			if (bWWS == true) header.gAddItem("30", "Vertreternr.", PublicEnums.wfEnumAligns.WFALIGNNONE, "");
-			header.gAddItem("50", "Netto", PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
-			header.gAddItem("50", "Brutto", PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
+			header.gAddItem("50", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNNONE, "");
+			header.gAddItem("50", "Lieferantennr.", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNNONE, "");
+			header.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNNONE, "");
+			if (bWWS == true) header.gAddItem("30", "Vertreternr.", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNNONE, "");
+			header.gAddItem("50", "Netto", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
+			header.gAddItem("50", "Brutto", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
 
 			// Descriptions are passed through the dictionary, so German texts above are lookup
 			// keys.
@@ -73,7 +73,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			string sSQL, sCurrency;
 			int lPageSize;
 
-			lPageSize = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.LOWPAGESIZE);
+			lPageSize = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			sCurrency = XmlFunctions.gsGetXMLText(sParams, "cboCurrency");
 
 			// The WWS edition adds project number, order type initials and representative number;
@@ -179,18 +179,18 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			// up under Netto and Brutto.
 			if (Permissions.Editions.gbCheckUserEditions(oClientInfo, "WWS"))
 			{
-				footer.gAddItem("", PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
-				footer.gAddItem("", PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
-				footer.gAddItem("", PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
+				footer.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
+				footer.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
+				footer.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
 			}
 			// Filler cells plus the label and currency cell keep the two sums in the last two
 			// columns, matching the header order.
-			footer.gAddItem("", PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
-			footer.gAddItem("", PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
-			footer.gAddItem(Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
-			footer.gAddItem(sCurrency, PublicEnums.wfEnumAligns.WFALIGNNONE, "");
-			footer.gAddItem(StringFunctions.Format(cSum, "#,##0.00"), PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
-			footer.gAddItem(StringFunctions.Format(cVatSum, "#,##0.00"), PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
+			footer.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
+			footer.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
+			footer.gAddItem(Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
+			footer.gAddItem(sCurrency, wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNNONE, "");
+			footer.gAddItem(StringFunctions.Format(cSum, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
+			footer.gAddItem(StringFunctions.Format(cVatSum, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.WFALIGNRIGHT, "");
 
 			return footer;
 		}
@@ -216,7 +216,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			lCount = DataTypeFunctions.glCInt(rstTemp.Fields[0].Value);
 			if (lCount > 0)
 			{
-				lPageSize = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.LOWPAGESIZE);
+				lPageSize = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				// Ceiling division without floating point: 101 rows at page size 50 give (100 /
 				// 50) + 1 = 3 pages, and exactly 100 rows give 2.
 				return (lCount - 1) / lPageSize + 1;

@@ -1,10 +1,10 @@
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
-using dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
+using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 using dorrador.BusinessTasks.Stock.StockMain;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.PublicEnums;
+using static dorrador.Sys.Main.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 
@@ -25,7 +25,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == wfEnumRptInfoStrings.wfRptInfoValue)
+            if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 int lOrderID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
                 string sResult = "";
@@ -70,7 +70,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
             Recordset oRs;
-            int lLinesOnPage = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReport);
+            int lLinesOnPage = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             string sSelect = "ep.OrderID as rptGroupValue, epp.ProductID as EntityProducts, pr.ProductNumber, "
                                 + " pr.Matchcode,epp.Quantity, epp.DeliveryQuantity, epp.Quantity-epp.DeliveryQuantity, epp.Unit as Unit, '' AS Stock, pr.BaseDecimals AS hiddenDecimals";
 
@@ -101,7 +101,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lLinesOnPage = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReport);
+            int lLinesOnPage = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             int lCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", wfEnumDataSources.wfDataSourceData);
             if (lCount > 0)
                 return (lCount - 1) / lLinesOnPage + 1; // round up!

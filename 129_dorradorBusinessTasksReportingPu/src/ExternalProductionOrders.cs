@@ -3,7 +3,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
-using dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
+using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 {
@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 		public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
 			Recordset rs;
-			int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.ListLines);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sColumns;
 			string[] vStateNames = new string[4];
 			string sTable, sClause, sOrderBy;
@@ -84,11 +84,11 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 				{
 					// WE 
                     int lWEOrderID = 0;
-                    lWEOrderID = DataMethods.glGetDBValue(oClientInfo,"OrderID","tdPurchaseOrders", "OrderType=3 AND OrderID IN (SELECT DISTINCT OrderID FROM tdPurchaseOrderPos WHERE ReferencePosID IN (SELECT OrderPosID FROM tdPurchaseOrderPos AS sop WHERE OrderID=" + rs["EntityPurchaseOrders"].lValue + "))",0,PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    lWEOrderID = DataMethods.glGetDBValue(oClientInfo,"OrderID","tdPurchaseOrders", "OrderType=3 AND OrderID IN (SELECT DISTINCT OrderID FROM tdPurchaseOrderPos WHERE ReferencePosID IN (SELECT OrderPosID FROM tdPurchaseOrderPos AS sop WHERE OrderID=" + rs["EntityPurchaseOrders"].lValue + "))",0,dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 										
                     if (lWEOrderID > 0)
                     {
-						rs["WEOrderNumber"].Value = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdPurchaseOrders", "OrderID=" + lWEOrderID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+						rs["WEOrderNumber"].Value = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdPurchaseOrders", "OrderID=" + lWEOrderID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						rs["Entity_hiddenEntityType"].Value = lWEOrderID;
                     }
 				}
@@ -106,7 +106,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.ListLines);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			int lCount;
 
 			lCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*");

@@ -28,9 +28,9 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         /// <summary>
         /// Returns the information text for the report
         /// </summary>        
-        public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfcrisInfoText1)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 int lOrderID = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtOrderID", ""));
                 // Only the first info text is used; it shows a hint when no order ID was passed,
@@ -48,15 +48,15 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         {
             var oReturn = new clsRptHeader();
 
-            oReturn.gAddItem("100", "Artikel", PublicEnums.wfEnumAligns.wfcraDefaultAlign, "", 0);
-            oReturn.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfcraDefaultAlign, "", 0);
-            oReturn.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.wfcraRight, "", 0);
-            oReturn.gAddItem("30", "ME", PublicEnums.wfEnumAligns.wfcraDefaultAlign, "", 0);
-            oReturn.gAddItem("100", "Menge(benötigt)", PublicEnums.wfEnumAligns.wfcraRight, "", 0);
-            oReturn.gAddItem("30", "ME(benötigt)", PublicEnums.wfEnumAligns.wfcraDefaultAlign, "", 0);
+            oReturn.gAddItem("100", "Artikel", wfIRptInterface.PublicEnums.wfEnumAligns.wfcraDefaultAlign, "", 0);
+            oReturn.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfcraDefaultAlign, "", 0);
+            oReturn.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfcraRight, "", 0);
+            oReturn.gAddItem("30", "ME", wfIRptInterface.PublicEnums.wfEnumAligns.wfcraDefaultAlign, "", 0);
+            oReturn.gAddItem("100", "Menge(benötigt)", wfIRptInterface.PublicEnums.wfEnumAligns.wfcraRight, "", 0);
+            oReturn.gAddItem("30", "ME(benötigt)", wfIRptInterface.PublicEnums.wfEnumAligns.wfcraDefaultAlign, "", 0);
             // The trailing arguments tie this column to the "Abgangslager" show-column setting
             // that the body and page count query.
-            oReturn.gAddItem("100", "Abgangslager", PublicEnums.wfEnumAligns.wfcraRight, "Abgangslager", 512);
+            oReturn.gAddItem("100", "Abgangslager", wfIRptInterface.PublicEnums.wfEnumAligns.wfcraRight, "Abgangslager", 512);
 
             // Header descriptions are given in German and translated here for the client.
             oReturn.gbTranslateDescriptions(oClientInfo, "", "*");
@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             cQuantity = default;
 
             // DB-Werte abrufen
-            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfcpsFontLow);
+            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             sSelect = "tdStockJournalMain.ProductID as EntityProducts, tdProducts.ProductNumber, tdProducts.Matchcode " + 
                       " , SUM(tdStockJournalWarehouse.QuantityRemoved - tdStockJournalWarehouse.QuantityAdded) as Quantity, tdStockJournalMain.Unit" + 
@@ -137,17 +137,17 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         {
             var oReturn = new clsRptFooter();
 
-            oReturn.gAddItem(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Ware erhalten"), PublicEnums.wfEnumAligns.wfcraRight, "");
+            oReturn.gAddItem(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Ware erhalten"), wfIRptInterface.PublicEnums.wfEnumAligns.wfcraRight, "");
 
             // An empty bordered table adds vertical space for the handwritten signature below the
             // caption.
-            oReturn.gAddItem("<TABLE border=0 height=80px width=100%><TR><TD class=head ></TD></TR></TABLE>", PublicEnums.wfEnumAligns.wfcraRight, "");
+            oReturn.gAddItem("<TABLE border=0 height=80px width=100%><TR><TD class=head ></TD></TR></TABLE>", wfIRptInterface.PublicEnums.wfEnumAligns.wfcraRight, "");
             // Empty items fill the remaining footer cells so the signature lines up.
-            oReturn.gAddItem("", PublicEnums.wfEnumAligns.wfcraRight, "");
-            oReturn.gAddItem("", PublicEnums.wfEnumAligns.wfcraRight, "");
-            oReturn.gAddItem("", PublicEnums.wfEnumAligns.wfcraRight, "");
-            oReturn.gAddItem("", PublicEnums.wfEnumAligns.wfcraRight, "");
-            oReturn.gAddItem("", PublicEnums.wfEnumAligns.wfcraRight, "");
+            oReturn.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfcraRight, "");
+            oReturn.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfcraRight, "");
+            oReturn.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfcraRight, "");
+            oReturn.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfcraRight, "");
+            oReturn.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfcraRight, "");
 
             return oReturn;
         }
@@ -166,7 +166,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             if (lOrderID == 0) return 0; // no order selected -> Count=0
 
 
-            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfcpsFontLow);
+            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             string sSelect = "tdStockJournalMain.ProductID, tdProducts.ProductNumber, tdProducts.Matchcode, tdStockJournalMain.Unit, epp.Quantity, epp.Unit, tdStockJournalWarehouse.VariantID";
 

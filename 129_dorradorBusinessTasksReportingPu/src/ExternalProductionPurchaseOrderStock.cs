@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         /// <returns></returns>
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoSupplement1)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 string sSQL = "SELECT SessionDesc FROM tdExternalProductionOrderSessions inner join tdStockSessions on tdExternalProductionOrderSessions.StockSessionID = tdStockSessions.SessionID WHERE StockSessionID=" + DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
                 Recordset oRs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             string sTables, sClause, sFields, strSortFields;
             decimal targetUnitVal = default;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSize);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             //sFields - BEGIN
             sFields = @"
@@ -202,7 +202,7 @@ $FieldWarehouseOut$,tdStockJournalWarehouse.VariantID as HIDDENVariantID, '' as 
 
             sClause = sClause + " Group by " + strGroupFields;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSize);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sTables = msGetTables(oClientInfo, sParams);
 
             FastRecordset fRecordset;

@@ -124,7 +124,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             string sCurrency;
             bool isInfoPrint;
 
-            int lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeNone);
+            int lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 
             isInfoPrint = (gsGetXMLText(sParams, "cboPrintMode") == "1");
             sCurrency = gsGetXMLText(sParams, "cboCurrency");
@@ -400,7 +400,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             // No matching records means zero pages, and the division is skipped.
             if (lRecords > 0)
             {
-                int PageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeNone);
+                int PageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
                 // Rounds up to whole pages. For example, 101 records at a page size of 50 give
                 // (100 / 50) + 1 = 3 pages.
                 return ((lRecords - 1) / PageSize + 1);

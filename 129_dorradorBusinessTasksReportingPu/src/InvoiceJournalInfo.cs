@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             // The home currency; rows in any other currency are converted to it using their
             // booking date and stored rate.
             sCurrUnitInternal = Currencies.gsCurrUnitInternal(oClientInfo, -1);
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPsreport);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             sSql = "SELECT tdPurchaseOrders.OrderID AS EntityPurchaseOrders, tdPurchaseOrders.OrderNumber, ";
             sSql += "ReferenceOrderNumber, ";
@@ -320,7 +320,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             int lSum = DataTypeFunctions.glCInt(rsCount.get_Fields(0).Value);
             if (lSum > 0)
             {
-                int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPsreport);
+                int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // This is ceiling division: 45 rows at 20 per page give (44/20)+1 = 3 pages. It
                 // counts rows per tax line, the same rows the body pages through, because both use
                 // the same tables and clause.

@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			string gsRptGroupInfoString = "";
 
 			// Infos zur gerade gedruckten Gruppe (hier rptGroupOrderID):
-			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfInfoStringCurrentGroup)
+			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
 				sSql = "SELECT tdPurchaseOrders.BookingDate, tdPurchaseOrders.OrderTypeDesc, tdPurchaseOrders.OrderNumber, tdPurchaseOrders.SupplierNumber, tdPurchaseOrders.Matchcode, tdProjects.ProjectNumber, "
 					  + " tdProjects.Matchcode AS ProjectMatchcode,  tdPurchaseOrders.ReferenceText AS ReferenceText "
@@ -159,7 +159,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
 			string sQuantityRem2 = "CASE WHEN (pomp.State2-pomp.State3) > pop.BaseQuantity THEN pop.BaseQuantity ELSE (pomp.State2-pomp.State3) END ";
 
-			lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfEPageSizeForPrint);
+			lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			//Felder in Währung umrechnen:
 			sCurrUnit = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCurrency", "");
@@ -544,7 +544,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			if (lPage > 0)
 			{
 				int lPageSize;
-				lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfEPageSizeForPrint);
+				lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				return (((lPage - 1) / lPageSize) + 1);
 			}
 			else

@@ -29,7 +29,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             string functionReturnValue = "";
             string sDescr;
 
-            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptiInfo2)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 if (Editions.gbCheckUserEditions(oClientInfo, "WWS"))
                 {
@@ -178,7 +178,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             sCurrInternal = Currencies.gsCurrUnitInternal(oClientInfo, -1);
             sReportName = XmlFunctions.gsGetXMLText(sParams, "Report");
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReport);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             bDetails = (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", "") == "2");
             if (bDetails)
             {
@@ -482,7 +482,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             lCount = DataTypeFunctions.glCInt(rs.get_Fields(0).Value);
             if (lCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReport);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 return (lCount - 1) / lPageSize + 1;
             }
             else

@@ -18,13 +18,13 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			gsGetRptCaption = Dictionary.gsTranslate(oClientInfo, "Bestelljournal");
 			return gsGetRptCaption;
 		}
-		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			string gsGetRptInfoString;
 			Recordset rsRs;
 			string sSql = "";
 			string sPom = "";
-			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfeRptInfoGroupHeader)
+			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
 				sSql = "SELECT tdPurchaseOrders.BookingDate, " + "tdPurchaseOrders.OrderNumber, tdPurchaseOrders.SupplierNumber, " + "tdPurchaseOrders.Matchcode, tdProjects.ProjectNumber, tdPurchaseOrders.PriceType, " + "tdPurchaseOrders.ReferenceOrderNumber AS RefOrderNr " + "FROM tdPurchaseOrders LEFT JOIN tdProjects " + "ON (tdPurchaseOrders.ProjectID=tdProjects.ProjectID) " + "WHERE OrderID=" + DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString();
 				rsRs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
@@ -72,36 +72,36 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			switch (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", ""))
 			{
 				case "1":
-					 goGetRptHeader.gAddItem("50", "Belegnr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 2);
-					goGetRptHeader.gAddItem("120", "Ihr Beleg", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
-					goGetRptHeader.gAddItem("120", "Betreff", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
-					goGetRptHeader.gAddItem("50", "Projektnr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Datum", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Lieferantennr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Lieferdatum", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Vertreternr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Belegbetrag", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("30", "WKZ", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("80", "Wert(" + sCurrUnitInternal + ")", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					 goGetRptHeader.gAddItem("50", "Belegnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 2);
+					goGetRptHeader.gAddItem("120", "Ihr Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					goGetRptHeader.gAddItem("120", "Betreff", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					goGetRptHeader.gAddItem("50", "Projektnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Lieferantennr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Lieferdatum", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Vertreternr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Belegbetrag", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("30", "WKZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("80", "Wert(" + sCurrUnitInternal + ")", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
 					break;
 				case "2":
-					 goGetRptHeader.gAddItem("50", "Artikelnr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("150", "Bezeichnung(Zusatz)", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("150", "Artikelbezeichnung", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
-					goGetRptHeader.gAddItem("150", "Artikelbez.(Zusatz)", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
-					goGetRptHeader.gAddItem("100", "Hst.-Nr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
-					goGetRptHeader.gAddItem("50", "Lieferdatum", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Vertreternr.", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Menge", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("30", "ME", PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Einzelpreis", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("30", "PE", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("50", "Rabatt", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("50", "Gesamtpreis", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("30", "WKZ", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("80", "Wert(" + sCurrUnitInternal + ")", PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					 goGetRptHeader.gAddItem("50", "Artikelnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("150", "Bezeichnung(Zusatz)", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("150", "Artikelbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					goGetRptHeader.gAddItem("150", "Artikelbez.(Zusatz)", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					goGetRptHeader.gAddItem("100", "Hst.-Nr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					goGetRptHeader.gAddItem("50", "Lieferdatum", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Vertreternr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("30", "ME", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					goGetRptHeader.gAddItem("50", "Einzelpreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("30", "PE", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("50", "Rabatt", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("50", "Gesamtpreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("30", "WKZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					goGetRptHeader.gAddItem("80", "Wert(" + sCurrUnitInternal + ")", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
 					break;
 			}
 			goGetRptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
@@ -116,7 +116,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			bool Pos;
 			string sFromClause = msGetTables();
 			string sCurrUnitInternal = Currencies.gsCurrUnitInternal(oClientInfo, -1);
-			PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfePageSizeOutputRows);
+			PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			Pos = XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", "") == "2";
 			if (Pos)
 			{
@@ -196,34 +196,34 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			}
 			rsPom = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
 			moGetRptGroupFooter = new clsRptFooter();
-			moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-			moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-			moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-			moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-			moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
 			if (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", "") == "1")
 			{
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, sOrderSum), PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, sOrderSum), wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
 			}
 			else
 			{
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, sOrderSum), PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, sOrderSum), wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
 			}
-			moGetRptGroupFooter.gAddItem(StringFunctions.Format(rsPom.get_Fields("OrderSum").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			moGetRptGroupFooter.gAddItem(StringFunctions.Format(rsPom.get_Fields("OrderSum").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
 			return moGetRptGroupFooter;
 		}
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
@@ -249,7 +249,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			glGetRptPageCount = 0;
 			if (Count > 0)
 			{
-				PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfePageSizeOutputRows);
+				PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				glGetRptPageCount = (Count - 1) / PageSize + 1;
 			}
 			return glGetRptPageCount;

@@ -22,7 +22,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             // body and info calls, or they fall back to the document layout.
             this.mbWithProducts = XmlFunctions.gsGetXMLText(sParams, "chkWithProducts", "") == "-1";
             num = DataMethods.glGetDBCount(oClientInfo, this.msGetTables(), this.msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-            int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfListBodyPageSize);
+            int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // Ceiling division, e.g. 45 rows at page size 20 gives (44 / 20) + 1 = 3 pages; a
             // count of 0 still yields 1 page.
             return (((num - 1) / glGetPageSize) + 1);
@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             string str;
             string clause;
             string clauseFields = this.msGetClause(oClientInfo, sParams);
-            int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfListBodyPageSize);
+            int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             if (this.mbWithProducts)
             {
                 // RptGroupOrderNr carries the order ID used to group item lines; it comes back as

@@ -33,7 +33,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 tables = tables + " INNER JOIN tdPurchaseOrderPos POP ON POP.OrderID=PO.OrderID ";
             }
             clauseFields = this.msGetClause(oClientInfo, sParams);
-            int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfListBodyPageSize);
+            int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             num = DataMethods.glGetDBCount(oClientInfo, tables, clauseFields, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Page count uses the configured page size while the body always fetches 15 rows, so
             // the two agree only when the setting is 15.
@@ -120,7 +120,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             string str = "";
             if (this.mbShowPositions)
             {
-                if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupHeaderText)
+                if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
                 {
                     string str2;
                     Recordset recordset;

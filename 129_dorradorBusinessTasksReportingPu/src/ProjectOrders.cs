@@ -19,13 +19,13 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             return Dictionary.gsTranslate(oClientInfo, "Projekt-/Einkaufsbelege");
         }
 
-        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             int lProjectID;
             Recordset rsHelp;
             string sRptInfoString = "";
 
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfEnumRptInfoStrRpt1)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // The group value is the ProjectID delivered as rptGroupValue by grsGetRptBody.
                 lProjectID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));
@@ -62,18 +62,18 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
             // The first argument is the column width and "*" takes the remaining space. The
             // numeric last argument is an option flag passed through to clsRptHeader.
-            clsHeader.gAddItem("60", "Belegdatum", PublicEnums.wfEnumAligns.wfEnumAlignLeft);
-            clsHeader.gAddItem("90", "Belegnummer", PublicEnums.wfEnumAligns.wfEnumAlignLeft);
-            clsHeader.gAddItem("75", "Lieferant", PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 512);
-            clsHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfEnumAlignLeft);
-            clsHeader.gAddItem("90", "Belegart", PublicEnums.wfEnumAligns.wfEnumAlignLeft);
-            clsHeader.gAddItem("60", "Status", PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 2);
-            clsHeader.gAddItem("60", "Bearbeiter", PublicEnums.wfEnumAligns.wfEnumAlignLeft);
-            clsHeader.gAddItem("60", "Projektwert", PublicEnums.wfEnumAligns.wfEnumAlignRight);
-            clsHeader.gAddItem("60", "Nettobetrag", PublicEnums.wfEnumAligns.wfEnumAlignRight);
-            clsHeader.gAddItem("60", "Steuerbetrag", PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 512);
-            clsHeader.gAddItem("60", "Bruttobetrag", PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 512);
-            clsHeader.gAddItem("60", "Wkz", PublicEnums.wfEnumAligns.wfEnumAlignLeft);
+            clsHeader.gAddItem("60", "Belegdatum", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft);
+            clsHeader.gAddItem("90", "Belegnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft);
+            clsHeader.gAddItem("75", "Lieferant", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 512);
+            clsHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft);
+            clsHeader.gAddItem("90", "Belegart", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft);
+            clsHeader.gAddItem("60", "Status", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 2);
+            clsHeader.gAddItem("60", "Bearbeiter", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft);
+            clsHeader.gAddItem("60", "Projektwert", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight);
+            clsHeader.gAddItem("60", "Nettobetrag", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight);
+            clsHeader.gAddItem("60", "Steuerbetrag", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 512);
+            clsHeader.gAddItem("60", "Bruttobetrag", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 512);
+            clsHeader.gAddItem("60", "Wkz", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft);
 
             // The captions are German dictionary keys and are translated here for the user.
             clsHeader.gbTranslateDescriptions(oClientInfo, "", "*");
@@ -88,7 +88,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             Recordset rsHelp;
 
             // Lokale Variablen deklarieren
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfEnumPageSizeReport);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sFields = " p.ProjectID AS rptGroupValue, po.BookingDate, " +
                 " po.OrderID AS EntityPurchaseOrders, po.OrderNumber, po.SupplierID AS EntitySuppliers, po.SupplierNumber, po.MatchCode, " +
                 "  po.OrderTypeDesc, " +
@@ -150,7 +150,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
             // Maximale Zeilenanzahl auslesen
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfEnumPageSizeReport);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // Maximale Seitenanzahl für den Report ermitteln
             int lCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams));

@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             Recordset rsBody, rsPage;
             // The count query joins only order types and not states. That is valid because the
             // states join is a LEFT JOIN and cannot change the row count.
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeReport);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // Die Felder, die auf dem Report dargestellt werden sollen.
             // Wenn die Felder aus einer anderen Tabelle stammen, die entsprechenden JOINs angeben
@@ -122,7 +122,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         }
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeReport);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // Page Count.
             int lRecordCount;

@@ -150,7 +150,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         }
 
 
-        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             // Wenn man helpListText gefüllt hat, dann wird nur der nInfoString=helpListText aufgerufen and andere report(texts) werden nicht aufgerufen..
             // falls auch Vorgänge aufgerufen werden sollen, dann darf man NICHT mit dem Wert "helpListText" arbeiten, also nur mit den anderen beiden Werten
@@ -163,7 +163,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             switch (nInfoString)
             {
                 
-                case PublicEnums.wfEnumRptInfoStrings.helpListText:
+                case wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle:
                     {
                         // For group captions, RptGroupValue holds the group key the body row
                         // produced: an ID for most views, or the raw key for TaxKey and
@@ -297,10 +297,10 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             oRH.gAddItem("100", "Position");
             oRH.gAddItem("60", "Artikel");
             oRH.gAddItem("200", "Bezeichnung");
-            oRH.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.RIGHT);
+            oRH.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
             oRH.gAddItem("60", "ME");
-            oRH.gAddItem("60", "Preis", PublicEnums.wfEnumAligns.RIGHT);
-            oRH.gAddItem("100", "Gesamtpreis", PublicEnums.wfEnumAligns.RIGHT);
+            oRH.gAddItem("60", "Preis", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
+            oRH.gAddItem("100", "Gesamtpreis", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
 
             if (sReportView != "CostCenter") oRH.gAddItem("60", "Kstelle");
             if (sReportView != "CostObjective") oRH.gAddItem("60", "Kträger");
@@ -318,7 +318,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             string sSQL;
             string sReportView;
 
-            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.Report);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             sReportView = XmlFunctions.gsGetXMLText(sParams, "cboReportView", "");
 
@@ -375,7 +375,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.Report);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int count = DataMethods.glGetDBCount(oClientInfo, "vwPurchaseOrderPosFinancialList", msGetClause(oClientInfo, sParams));
             // Ceiling division: for example, 45 rows at a page size of 20 gives (44)/20+1 = 3
             // pages. Zero rows gives 0 pages and avoids the subtraction.
@@ -430,25 +430,25 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             // columns. In the Order view the Beleg column is missing, so the padding moves to the
             // end (see the Order-only item at the bottom). The item count must stay equal to the
             // header's column count.
-            if (sReportView != "Order") oRF.gAddItem("", PublicEnums.wfEnumAligns.RIGHT);
-            oRF.gAddItem("", PublicEnums.wfEnumAligns.RIGHT);
-            oRF.gAddItem("", PublicEnums.wfEnumAligns.RIGHT);
+            if (sReportView != "Order") oRF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
+            oRF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
+            oRF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
             oRF.gAddItem(Dictionary.gsTranslate(oClientInfo, "Summe") + ":");
-            oRF.gAddItem("", PublicEnums.wfEnumAligns.RIGHT);
-            oRF.gAddItem("", PublicEnums.wfEnumAligns.RIGHT);
-            oRF.gAddItem("", PublicEnums.wfEnumAligns.RIGHT);
+            oRF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
+            oRF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
+            oRF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
             // The subtotal goes under the Gesamtpreis column. It sums PriceS+DiscountS, the same
             // expression the body shows as TotalPrice, so the footer matches the visible line
             // values.
-            oRF.gAddItem(StringFunctions.Format(cSum, "#,##0.00"), PublicEnums.wfEnumAligns.RIGHT);
-            oRF.gAddItem("", PublicEnums.wfEnumAligns.RIGHT);
-            oRF.gAddItem("", PublicEnums.wfEnumAligns.RIGHT);
-            oRF.gAddItem("", PublicEnums.wfEnumAligns.RIGHT);
-            oRF.gAddItem("", PublicEnums.wfEnumAligns.RIGHT);
-            oRF.gAddItem("", PublicEnums.wfEnumAligns.RIGHT);
+            oRF.gAddItem(StringFunctions.Format(cSum, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
+            oRF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
+            oRF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
+            oRF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
+            oRF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
+            oRF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
             // Makes up for the item skipped at the top in the Order view, which keeps the same
             // total column count in every view.
-            if (sReportView == "Order") oRF.gAddItem("", PublicEnums.wfEnumAligns.RIGHT);
+            if (sReportView == "Order") oRF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.RIGHT);
 
             return oRF;
         }

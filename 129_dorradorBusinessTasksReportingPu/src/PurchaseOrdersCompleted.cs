@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
             // Pro Seite aktuell handhabbare Menge an Datensätzen bestimmen.
 
-            mlPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeReport);
+            mlPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // Page Count.
             int lRecordCount = DataMethods.glGetDBCount(oClientInfo, "tdPurchaseOrders AS po", msGetClause(oClientInfo, sParams), "*");

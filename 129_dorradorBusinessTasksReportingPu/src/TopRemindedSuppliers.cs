@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                                                     Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Wieviele Datensätze sollen gleichzeitig aufbereitet werden?
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeReport);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // Wieviele Seiten würden bei dieser Seitengröße bzw. Selektion benötigt?
             if (lRecordCount <= 0) return 0;
@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             // Die SQL-Clause aufbauen
             sSQL = msGetClause(oClientInfo, sParams);
 
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeReport);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // Die Felder, die auf dem Report dargestellt werden sollen.
             // Wenn die Felder aus einer anderen Tabelle stammen, die entsprechenden JOINs angeben

@@ -36,7 +36,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfRptEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == wfRptEnums.wfEnumRptInfoStrings.wfGroupCaption)
+            if (nInfoString == wfRptEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // The group value is a single period, so the caption covers that one period from
                 // and to itself.
@@ -137,7 +137,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
             sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
             // Seitengroesse setzen
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeRptDetail);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
             bDesc = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "0") != "0";
@@ -287,7 +287,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             int lPageSize = 0;
             int lPageCount = default;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeRptDetail);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             lPageCount = DataMethods.glGetDBCount(oClientInfo, "tdStatPurchaseDetail", msGetClause(oClientInfo, sParams), 
 																	"DISTINCT(PurchaseDate)", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lPageCount > 0)

@@ -38,7 +38,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             return sResult;
         }
 
-        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             return "";
         }
@@ -54,32 +54,32 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
                 case "0":
                     oRptHeader.gAddItem("100", "Betriebsstätte");
                     oRptHeader.gAddItem("*", "Beschreibung");
-                    oRptHeader.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-                    oRptHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.wfAlignRight);
+                    oRptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     break;
                 case "1":
                     oRptHeader.gAddItem("70", "Betriebsst.");
                     oRptHeader.gAddItem("*", "Beschreibung");
-                    oRptHeader.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-                    oRptHeader.gAddItem("70", "Vergl.Menge", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
                     if (bPercent)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-                    oRptHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.wfAlignRight);
-                    oRptHeader.gAddItem("70", "Vergl.Umsatz", PublicEnums.wfEnumAligns.wfAlignRight);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                    oRptHeader.gAddItem("70", "Vergl.Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     if (bPercent)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfAlignRight);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     break;
                 case "2":
                     oRptHeader.gAddItem("70", "Betriebsst.");
                     oRptHeader.gAddItem("*", "Beschreibung");
-                    oRptHeader.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-                    oRptHeader.gAddItem("70", "Planmenge", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("70", "Planmenge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
                     if (bPercent)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-                    oRptHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.wfAlignRight);
-                    oRptHeader.gAddItem("70", "Planumsatz", PublicEnums.wfEnumAligns.wfAlignRight);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                    oRptHeader.gAddItem("70", "Planumsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     if (bPercent)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfAlignRight);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     break;
             }
             oRptHeader.gbTranslateDescriptions(oClientInfo);
@@ -94,7 +94,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             string sCompareValues, sCompareMode;
             string sCurrencyMul;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfListPageSize);
+            lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
             sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
             sSort = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "DivisionID");
@@ -187,20 +187,20 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"));
             if (mbQuantity(oClientInfo))
             {
-                oRptFooter.gAddItem(StringFunctions.Format(oRst.get_Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
+                oRptFooter.gAddItem(StringFunctions.Format(oRst.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (sCompareValues != "0")
                 {
-                    oRptFooter.gAddItem(StringFunctions.Format(oRstComp.get_Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
+                    oRptFooter.gAddItem(StringFunctions.Format(oRstComp.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     if (sCompareMode != "0")
-                        oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRst.get_Fields("SumQuantity").cValue, oRstComp.get_Fields("SumQuantity").cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
+                        oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRst.get_Fields("SumQuantity").cValue, oRstComp.get_Fields("SumQuantity").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 }
             }
-            oRptFooter.gAddItem(StringFunctions.Format(oRst.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
+            oRptFooter.gAddItem(StringFunctions.Format(oRst.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             if (sCompareValues != "0")
             {
-                oRptFooter.gAddItem(StringFunctions.Format(oRstComp.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
+                oRptFooter.gAddItem(StringFunctions.Format(oRstComp.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (sCompareMode != "0")
-                    oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRst.get_Fields("SumTurnover").cValue, oRstComp.get_Fields("SumTurnover").cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
+                    oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRst.get_Fields("SumTurnover").cValue, oRstComp.get_Fields("SumTurnover").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             }
             return oRptFooter;
         }
@@ -210,7 +210,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             int lPageSize;
             string sSql = "";
             string sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
-            lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfListPageSize);
+            lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sPeriodClause = "cboPeriodFrom:s.PurchasePeriod>=$1;cboPeriodTo:s.PurchasePeriod<=$1;cboComparePeriodFrom:b.PurchasePeriod>=$1;cboComparePeriodTo:b.PurchasePeriod<=$1";
             switch (sCompareValues)
             {

@@ -111,7 +111,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			string sOwnCurrencyMultiplier;
 
 			sSQLWhere = "";
-			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeDetails);
+			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			sCompValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
 			sComparisonMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
 			
@@ -241,7 +241,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
 			sSQLWhere = "";
 			sCompValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
-			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeDetails);
+			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			sConditions = "cboPeriodFrom:s.PurchasePeriod>=$1;cboPeriodTo:s.PurchasePeriod<=$1;cboComparePeriodFrom:b.PurchasePeriod>=$1;cboComparePeriodTo:b.PurchasePeriod<=$1";
 
 			switch (sCompValues)

@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
 		}
 
-		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString) {
+		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString) {
 
 			// Rueckgabe von Werten fuer bedingte Texte etc.
 
@@ -102,35 +102,35 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 				case "0":
 					oRptHeader.gAddItem("100", "Periode", 0, "", 0);
 					oRptHeader.gAddItem("*", "Bezeichnung", 0, "", 0);
-					oRptHeader.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-					oRptHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+					oRptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+					oRptHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
 					break;
 				case "1":
 					oRptHeader.gAddItem("70", "Periode", 0, "", 0);
 					oRptHeader.gAddItem("*", "Bezeichnung", 0, "", 0);
-					oRptHeader.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-					oRptHeader.gAddItem("70", "Vergl.Menge", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+					oRptHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+					oRptHeader.gAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
 					if (boCompare) {
-						oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+						oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
 					}
-					oRptHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
-					oRptHeader.gAddItem("70", "Vergl.Umsatz", PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+					oRptHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+					oRptHeader.gAddItem("70", "Vergl.Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
 					if (boCompare) {
-						oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+						oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
 					}
 					break;
 				case "2":
 					oRptHeader.gAddItem("70", "Periode", 0, "", 0);
 					oRptHeader.gAddItem("*", "Bezeichnung", 0, "", 0);
-					oRptHeader.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-					oRptHeader.gAddItem("70", "Planmenge", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+					oRptHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+					oRptHeader.gAddItem("70", "Planmenge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
 					if (boCompare) {
-						oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+						oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
 					}
-					oRptHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
-					oRptHeader.gAddItem("70", "Planumsatz", PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+					oRptHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+					oRptHeader.gAddItem("70", "Planumsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
 					if (boCompare) {
-						oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+						oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
 					}
 					break;
 			}
@@ -152,7 +152,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
 			sCompareValues = gsGetXMLText(sParams, "cboCompareValues", "0");
 			sCompareMode = gsGetXMLText(sParams, "cboCompareMode", "0");
-			lPageSize = glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfReportBodySize);
+			lPageSize = glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			sCurrMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
 			switch (sCompareValues) {
@@ -224,24 +224,24 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			}
 
 			oRptFooter = new clsRptFooter();
-			oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.wfAlignRight);
-			oRptFooter.gAddItem(gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.wfAlignRight);
+			oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+			oRptFooter.gAddItem(gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 			// Quantity cells are only added when single quantities are enabled. When they are
 			// disabled, the header's quantity columns get style 8 from mnQuantityStyle.
 			if (mbQuantity(oClientInfo)) {
-				oRptFooter.gAddItem(Format(rsGrandTotals.Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
+				oRptFooter.gAddItem(Format(rsGrandTotals.Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 				if (sCompareValues != "0") {
-					oRptFooter.gAddItem(Format(rsGrandTotalsComp.Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
+					oRptFooter.gAddItem(Format(rsGrandTotalsComp.Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 					if (sCompareMode != "0") {
-						oRptFooter.gAddItem(Format(mcCompare(rsGrandTotals.Fields("SumQuantity").cValue, rsGrandTotalsComp.Fields("SumQuantity").cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
+						oRptFooter.gAddItem(Format(mcCompare(rsGrandTotals.Fields("SumQuantity").cValue, rsGrandTotalsComp.Fields("SumQuantity").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 					}
 				}
 			}
-			oRptFooter.gAddItem(Format(rsGrandTotals.Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
+			oRptFooter.gAddItem(Format(rsGrandTotals.Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 			if (sCompareValues != "0") {
-				oRptFooter.gAddItem(Format(rsGrandTotalsComp.Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
+				oRptFooter.gAddItem(Format(rsGrandTotalsComp.Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 				if (sCompareMode != "0") {
-					oRptFooter.gAddItem(Format(mcCompare(rsGrandTotals.Fields("SumTurnover").cValue, rsGrandTotalsComp.Fields("SumTurnover").cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.wfAlignRight);
+					oRptFooter.gAddItem(Format(mcCompare(rsGrandTotals.Fields("SumTurnover").cValue, rsGrandTotalsComp.Fields("SumTurnover").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 				}
 			}
 
@@ -257,7 +257,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			int lPageSize;
 			int lRecCount;
 
-			lPageSize = glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfReportBodySize);
+			lPageSize = glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			lRecCount = glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (lRecCount > 0) {
 				// This is ceiling division, for example 25 periods with a page size of 10 gives 3

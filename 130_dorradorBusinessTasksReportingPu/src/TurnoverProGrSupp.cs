@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
             return sRptCaption;
         }
-        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             return "";
         }
@@ -42,10 +42,10 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
         public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
         {
             clsRptHeader oHeader = new clsRptHeader();
-            oHeader.gAddItem("100", "Lieferantennummer", PublicEnums.wfEnumAligns.wfeLeft);
-            oHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfeLeft);
-            oHeader.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.wfeRight, "", mnQuantityStyle(oClientInfo));
-            oHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.wfeRight);
+            oHeader.gAddItem("100", "Lieferantennummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfeLeft);
+            oHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfeLeft);
+            oHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfeRight, "", mnQuantityStyle(oClientInfo));
+            oHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfeRight);
             oHeader.gbTranslateDescriptions(oClientInfo);
 
             return oHeader;
@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             Recordset rs;
             string sSql;
 
-            int p_nPagesize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfeReport);
+            int p_nPagesize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string p_sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
             sSql = "SELECT tdStatPurchaseDetail.SupplierID AS EntitySuppliers,   " +
@@ -95,11 +95,11 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             oFooter = new clsRptFooter();
 
             // Summen           
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfeRight);
-            oFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.wfeRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeRight);
+            oFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.wfeRight);
             if (mbQuantity(oClientInfo))
-                oFooter.gAddItem(StringFunctions.Format(rs.Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfeRight);
-            oFooter.gAddItem(StringFunctions.Format(rs.Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfeRight);
+                oFooter.gAddItem(StringFunctions.Format(rs.Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfeRight);
+            oFooter.gAddItem(StringFunctions.Format(rs.Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfeRight);
 
             return oFooter;
         }
@@ -108,7 +108,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
         {
             int lRowCount;
 
-            int p_nPagesize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.wfeReport);
+            int p_nPagesize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             lRowCount = DataMethods.glGetDBCount(oClientInfo, "tdStatPurchaseDetail" +
                 " LEFT JOIN tdSuppliers ON " +

@@ -132,7 +132,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             string sMultiplier;
 			
 			sQuery = "";
-			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.ePageSizeReport);
+			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
 			sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
             sMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
@@ -234,7 +234,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		/// </summary>
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText) 
 		{			
-			int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.ePageSizeReport);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			int lCount = DataMethods.glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams, false, false));
 
 			if(lCount > 0)

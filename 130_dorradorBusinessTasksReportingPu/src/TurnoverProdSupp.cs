@@ -77,7 +77,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             string sMultiplier;
 			
 			sQuery = "";
-			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.ePageSizeReport);
+			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
 			sQuery = "SELECT tdStatPurchaseDetail.SupplierID AS EntitySuppliers, MIN(tdSuppliers.SupplierNumber), MIN(tdAddresses.Matchcode), MIN(tdPurchaseOrderPos.PurchaseNumber), SUM(tdStatPurchaseDetail.Quantity) AS SumQuantity, CONVERT(Money,SUM(tdStatPurchaseDetail.Turnover) " + sMultiplier + ") AS SumTurnover FROM tdStatPurchaseDetail LEFT JOIN tdSuppliers ON tdStatPurchaseDetail.SupplierID=tdSuppliers.SupplierID LEFT JOIN tdPurchaseOrderPos ON tdPurchaseOrderPos.OrderPosID= tdStatPurchaseDetail.OrderPosID LEFT JOIN tdAddresses ON tdSuppliers.AddressID=tdAddresses.AddressID  WHERE " + msGetClause(oClientInfo, sParams);
@@ -122,7 +122,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		/// </summary>
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText) 
 		{			
-			int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.ePageSizeReport);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int lCount = DataMethods.glGetDBCount(oClientInfo, " tdStatPurchaseDetail LEFT JOIN tdSuppliers ON tdStatPurchaseDetail.SupplierID=tdSuppliers.SupplierID LEFT JOIN tdAddresses ON tdSuppliers.AddressID=tdAddresses.AddressID LEFT JOIN tdPurchaseOrderPos ON tdPurchaseOrderPos.OrderPosID = tdStatPurchaseDetail.OrderPosID", msGetClause(oClientInfo, sParams), "DISTINCT tdStatPurchaseDetail.SupplierID");
 
 			if(lCount > 0)

@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
         /// </summary>
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
-            var lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.RptDefaultCountLoad);
+            var lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             var currencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
             
@@ -111,7 +111,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
         /// </summary>
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.RptDefaultCountLoad); 
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting); 
             int lCount = DataMethods.glGetDBCount(oClientInfo, "tdStatPurchaseDetail LEFT JOIN tdSupplierGroups ON " 
                                                                + " tdStatPurchaseDetail.SupplierGroup=tdSupplierGroups.SupplierGroupName ", msGetClause(oClientInfo, sParams),
                 "DISTINCT tdStatPurchaseDetail.SupplierGroup");

@@ -1,6 +1,6 @@
 using System;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
-using dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
+using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 using dorrador.BusinessTasks.Reporting.PurchaseStat;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
@@ -159,7 +159,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             string sCurrencyMultiplier;
 
 
-            lPagesize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.infFilterPageSize);
+            lPagesize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
             sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
@@ -343,7 +343,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
             sValueClause = "cboPeriodFrom:s.PurchasePeriod>=$1;cboPeriodTo:s.PurchasePeriod<=$1;cboComparePeriodFrom:b.PurchasePeriod>=$1;cboComparePeriodTo:b.PurchasePeriod<=$1";
             sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
-            lPagesize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.infFilterPageSize);
+            lPagesize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             switch (sCompareValues ?? "")
             {

@@ -94,7 +94,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat {
          string sSQL, sCompareValues, sCompareMode, sFilter;
          string sSelect = "";
 
-         nPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSize2);
+         nPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
          sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
          sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
          sFilter = "cboPeriodFrom:s.PurchasePeriod>=$1;cboPeriodTo:s.PurchasePeriod<=$1;cboComparePeriodFrom:b.PurchasePeriod>=$1;cboComparePeriodTo:b.PurchasePeriod<=$1";
@@ -209,7 +209,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat {
          string sSelect = "", sFilter;
          string sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
 
-         nPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSize2);
+         nPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
          sFilter = "cboPeriodFrom:s.PurchasePeriod>=$1;cboPeriodTo:s.PurchasePeriod<=$1;cboComparePeriodFrom:b.PurchasePeriod>=$1;cboComparePeriodTo:b.PurchasePeriod<=$1";
          switch (sCompareValues) {

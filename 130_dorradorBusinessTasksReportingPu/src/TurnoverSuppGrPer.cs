@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 	        string sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
 	        string sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfenPageVariable);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
@@ -197,7 +197,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             int lPageSize;
             int lCount;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfenPageVariable);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             lCount = DataMethods.glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams, false, false));
             if (lCount > 0)
                 return (lCount - 1) / lPageSize + 1;

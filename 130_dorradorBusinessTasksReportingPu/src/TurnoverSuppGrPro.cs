@@ -41,7 +41,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		}
 
 		// ################################################################################
-		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			string gsGetRptInfoStringRet = default;
 			gsGetRptInfoStringRet = "";
@@ -58,8 +58,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			// die Spaltenboxen muessen genauso aufgebaut sein wie die Tabletboxen
 			oHeader.gAddItem("100", "Artikelnummer");
 			oHeader.gAddItem("*", "Kurzbezeichnung");
-			oHeader.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.wfRight);
-			oHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.wfRight);
+			oHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight);
+			oHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight);
 			oHeader.gbTranslateDescriptions(oClientInfo);
 			goGetRptHeaderRet = oHeader;
 			return goGetRptHeaderRet;
@@ -104,10 +104,10 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			oRs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
 
 			oFooter = new clsRptFooter();
-			oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfRight);
-			oFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.wfRight);
-			oFooter.gAddItem(StringFunctions.Format(oRs.get_Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfRight);
-			oFooter.gAddItem(StringFunctions.Format(oRs.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfRight);
+			oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight);
+			oFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRight);
+			oFooter.gAddItem(StringFunctions.Format(oRs.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRight);
+			oFooter.gAddItem(StringFunctions.Format(oRs.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRight);
 
 			goGetRptFooterRet = oFooter;
 			return goGetRptFooterRet;

@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             string sSQL;
             int lPageSize;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfenPageVariable);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
@@ -97,7 +97,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             int lPageSize;
             int lCount;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfenPageVariable);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             lCount = DataMethods.glGetDBCount(oClientInfo, "tdStatPurchaseDetail LEFT JOIN tdProductGroups ON " +
                                                            "  tdStatPurchaseDetail.ProductGroup=tdProductGroups.ProductGroupName ",
                                                             msGetClause(oClientInfo, sParams), "DISTINCT tdStatPurchaseDetail.ProductGroup");

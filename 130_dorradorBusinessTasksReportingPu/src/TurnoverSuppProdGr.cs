@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
             Recordset rsData;
-            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.Lines);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sSQL;
             string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
@@ -94,7 +94,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.Lines);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdStatPurchaseDetail "
                 + "LEFT JOIN tdProductGroups ON " +
                 " tdStatPurchaseDetail.ProductGroup=tdProductGroups.ProductGroupName ", msGetClause(oClientInfo

@@ -9,9 +9,9 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Permissions;
-using dorrador.Sys.Main.PublicEnums;
-using dorrador.Sys.Data.PublicEnums;
-using dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
+using static dorrador.Sys.Main.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
+using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 {
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			int lPageSize;
             string sSQL, sCompare, sCompareMode, sOrder, sCurrMultiplier;
 
-			lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.eppCall);
+			lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 			
 			sCompare = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues",  "0");
 			sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode",  "0");
@@ -256,7 +256,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
 			sInfoText = "";
             sCompare = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
-			lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.eppCall);
+			lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 
             string cClient = "cboPeriodFrom:s.PurchasePeriod>=$1;cboPeriodTo:s.PurchasePeriod<=$1;cboComparePeriodFrom:b.PurchasePeriod>=$1;cboComparePeriodTo:b.PurchasePeriod<=$1";
 

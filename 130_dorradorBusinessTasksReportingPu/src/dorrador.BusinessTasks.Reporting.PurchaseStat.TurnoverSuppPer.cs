@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		}
 
 
-		public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			return "";
 		}
@@ -65,34 +65,34 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			switch (Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0"))
 			{
 				case "0":
-					oRptHeader.gAddItem("100", "Periode", PublicEnums.wfEnumAligns.wfLeft, "", 0);
-					oRptHeader.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.wfLeft, "", 0);
-					oRptHeader.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
-					oRptHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.wfRight, "", 0);
+					oRptHeader.gAddItem("100", "Periode", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+					oRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+					oRptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
+					oRptHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", 0);
 					break;
 				case "1":
-					oRptHeader.gAddItem("70", "Periode", PublicEnums.wfEnumAligns.wfLeft, "", 0);
-					oRptHeader.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.wfLeft, "", 0);
-					oRptHeader.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
-					oRptHeader.gAddItem("70", "Vergl.Menge", PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
+					oRptHeader.gAddItem("70", "Periode", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+					oRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+					oRptHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
+					oRptHeader.gAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
 					if (bPercentColumn)
-						oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
-					oRptHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.wfRight, "", 0);
-					oRptHeader.gAddItem("70", "Vergl.Umsatz", PublicEnums.wfEnumAligns.wfRight, "", 0);
+						oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
+					oRptHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", 0);
+					oRptHeader.gAddItem("70", "Vergl.Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", 0);
 					if (bPercentColumn)
-						oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfRight, "", 0);
+						oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", 0);
 					break;
 				case "2":
-					oRptHeader.gAddItem("70", "Periode", PublicEnums.wfEnumAligns.wfLeft, "", 0);
-					oRptHeader.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.wfLeft, "", 0);
-					oRptHeader.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
-					oRptHeader.gAddItem("70", "Planmenge", PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
+					oRptHeader.gAddItem("70", "Periode", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+					oRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+					oRptHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
+					oRptHeader.gAddItem("70", "Planmenge", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
 					if (bPercentColumn)
-						oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
-					oRptHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.wfRight, "", 0);
-					oRptHeader.gAddItem("70", "Planumsatz", PublicEnums.wfEnumAligns.wfRight, "", 0);
+						oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", mnQuantityStyle(oClientInfo));
+					oRptHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", 0);
+					oRptHeader.gAddItem("70", "Planumsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", 0);
 					if (bPercentColumn)
-						oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfRight, "", 0);
+						oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", 0);
 					break;
 			}
 			oRptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
@@ -170,24 +170,24 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 				rsComparison = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
 			}
 			oRptFooter = new Reporting.wfIRptInterface.clsRptFooter();
-			oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.wfRight, "");
-			oRptFooter.gAddItem(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.wfRight, "");
+			oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
+			oRptFooter.gAddItem(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
 			if (mbQuantity(oClientInfo))
 			{
-				oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSumData.get_Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfRight, "");
+				oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSumData.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
 				if (sSumCompareValues != "0")
 				{
-					oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsComparison.get_Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfRight, "");
+					oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsComparison.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
 					if (sCompareMode != "0")
-						oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(mcCompare(rsSumData.get_Fields("SumQuantity").cValue, rsComparison.get_Fields("SumQuantity").cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.wfRight, "");
+						oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(mcCompare(rsSumData.get_Fields("SumQuantity").cValue, rsComparison.get_Fields("SumQuantity").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
 				}
 			}
-			oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSumData.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfRight, "");
+			oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSumData.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
 			if (sSumCompareValues != "0")
 			{
-				oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsComparison.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfRight, "");
+				oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsComparison.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
 				if (sCompareMode != "0")
-					oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(mcCompare(rsSumData.get_Fields("SumTurnover").cValue, rsComparison.get_Fields("SumTurnover").cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.wfRight, "");
+					oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(mcCompare(rsSumData.get_Fields("SumTurnover").cValue, rsComparison.get_Fields("SumTurnover").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
 			}
 			return oRptFooter;
 		}

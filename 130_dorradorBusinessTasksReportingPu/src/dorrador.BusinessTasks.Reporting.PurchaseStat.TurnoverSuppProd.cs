@@ -55,7 +55,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		}
 
 
-		public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			return "";
 		}
@@ -65,11 +65,11 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		{
 
 			Reporting.wfIRptInterface.clsRptHeader oRptHeader = new Reporting.wfIRptInterface.clsRptHeader();
-			oRptHeader.gAddItem("100", "Artikelnummer", PublicEnums.wfEnumAligns.wfLeft, "", 0);
-			oRptHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfLeft, "", 0);
-			oRptHeader.gAddItem("100", "Bestellnummer", PublicEnums.wfEnumAligns.wfLeft, "", 0);
-			oRptHeader.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.wfRight, "", 0);
-			oRptHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.wfRight, "", 0);
+			oRptHeader.gAddItem("100", "Artikelnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+			oRptHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+			oRptHeader.gAddItem("100", "Bestellnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft, "", 0);
+			oRptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", 0);
+			oRptHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "", 0);
 			oRptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 			return oRptHeader;
 		}
@@ -102,11 +102,11 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			sSQL = "SELECT SUM(tdStatPurchaseDetail.Quantity) AS SumQuantity," + " CONVERT(Money,SUM(tdStatPurchaseDetail.Turnover) " + sCurrMultiplier + ") AS SumTurnover" + " FROM tdStatPurchaseDetail LEFT JOIN tdProducts ON tdStatPurchaseDetail.ProductID=tdProducts.ProductID" + " LEFT JOIN tdPurchaseOrderPos ON tdPurchaseOrderPos.OrderPosID = tdStatPurchaseDetail.OrderPosID" + " WHERE " + msGetClause(oClientInfo, sParams);
 			rsSumData = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
 			oRptFooter = new Reporting.wfIRptInterface.clsRptFooter();
-			oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.wfRight, "");
-			oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.wfRight, "");
-			oRptFooter.gAddItem(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.wfRight, "");
-			oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSumData.get_Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfRight, "");
-			oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSumData.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfRight, "");
+			oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
+			oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
+			oRptFooter.gAddItem(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
+			oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSumData.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
+			oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSumData.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
 			return oRptFooter;
 		}
 

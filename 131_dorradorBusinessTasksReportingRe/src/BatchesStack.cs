@@ -42,9 +42,9 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
             return sCaption;
         }
 
-        public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfConRptInfoField1)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 Recordset rs;
                 // The group value is passed through glCInt before being concatenated into the SQL,
@@ -66,34 +66,34 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
             clsRptHeader oHeader = new clsRptHeader();
             if (XmlFunctions.gsGetXMLText(sParams, "chkDetails", "").bIsNullOrEmpty())
             {
-                oHeader.gAddItem("100", "Beschreibung", PublicEnums.wfEnumAligns.wfConAlignLeft);
-                oHeader.gAddItem("100", "Anzahl an Mahnungen", PublicEnums.wfEnumAligns.wfConAlignLeft);
+                oHeader.gAddItem("100", "Beschreibung", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
+                oHeader.gAddItem("100", "Anzahl an Mahnungen", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
             }
             else
             {
                 // Column definition for header and details row
                 // ID column(s) will be added automatically -> do not add id column here
-                oHeader.gAddItem("20%", "Kundennummer", PublicEnums.wfEnumAligns.wfConAlignLeft);
-                oHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfConAlignLeft);
-                oHeader.gAddItem("100", "Zusatz", PublicEnums.wfEnumAligns.wfConAlignLeft);//Zusatz Kurzbezeichnung Kunde
-                oHeader.gAddItem("30", "Mahnstufe", PublicEnums.wfEnumAligns.wfConAlignLeft);
-                oHeader.gAddItem("30", "Wkz.", PublicEnums.wfEnumAligns.wfConAlignLeft);
-                oHeader.gAddItem("50", "Betrag", PublicEnums.wfEnumAligns.wfConAlignRight);
+                oHeader.gAddItem("20%", "Kundennummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
+                oHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
+                oHeader.gAddItem("100", "Zusatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);//Zusatz Kurzbezeichnung Kunde
+                oHeader.gAddItem("30", "Mahnstufe", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
+                oHeader.gAddItem("30", "Wkz.", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
+                oHeader.gAddItem("50", "Betrag", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
                 // The contact column carries the entity flag so that it pairs with the
                 // "EntityContacts" ID column in the body query.
-                oHeader.gAddItem("100", "Ansprechpartner", PublicEnums.wfEnumAligns.wfConAlignLeft, "", clsRptHeader.wfEnumRptHeaderItemFlags.wfConRptHeaderItemEntityContacts);
+                oHeader.gAddItem("100", "Ansprechpartner", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "", clsRptHeader.wfEnumRptHeaderItemFlags.wfConRptHeaderItemEntityContacts);
 
                 //Wenn Stapel bereits verarbeitet sind, dann weitere Spalten anzeigen
                 if (XmlFunctions.gsGetXMLText(sParams, "cboBatchState", "") == "1")
                 {
-                    oHeader.gAddItem("100", "EMail", PublicEnums.wfEnumAligns.wfConAlignLeft);
+                    oHeader.gAddItem("100", "EMail", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
                     // SendDate is flagged as UTC, so the stored value is treated as UTC for
                     // display.
-                    oHeader.gAddItem("150", "Gesendet", PublicEnums.wfEnumAligns.wfConAlignLeft, "SendDate", clsRptHeader.wfEnumRptHeaderItemFlags.wfConRptHeaderItemDateTimeUTC);
+                    oHeader.gAddItem("150", "Gesendet", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "SendDate", clsRptHeader.wfEnumRptHeaderItemFlags.wfConRptHeaderItemDateTimeUTC);
                 }
 
-                oHeader.gAddItem("100", "Vertretername", PublicEnums.wfEnumAligns.wfConAlignLeft, "", clsRptHeader.wfEnumRptHeaderItemFlags.wfConRptHeaderItemEntityContacts);
-                oHeader.gAddItem("100", "Vertreternummer", PublicEnums.wfEnumAligns.wfConAlignLeft, "", clsRptHeader.wfEnumRptHeaderItemFlags.wfConRptHeaderItemEntityContacts);
+                oHeader.gAddItem("100", "Vertretername", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "", clsRptHeader.wfEnumRptHeaderItemFlags.wfConRptHeaderItemEntityContacts);
+                oHeader.gAddItem("100", "Vertreternummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "", clsRptHeader.wfEnumRptHeaderItemFlags.wfConRptHeaderItemEntityContacts);
             }
             oHeader.gbTranslateDescriptions(oClientInfo);
             return oHeader;
@@ -104,7 +104,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
             StringBuilder sSQL = new StringBuilder();
             // The same page size must be used here and in glGetRptPageCount, or the page count and
             // the paged body disagree.
-            int iPageRows = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfConPageSizeDefault);
+            int iPageRows = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             if (XmlFunctions.gsGetXMLText(sParams, "chkDetails", "").bIsNullOrEmpty())
             {
@@ -203,7 +203,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
             int iPageSize;
             int iEntries;
             String sSQL = "";
-            iPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfConPageSizeDefault);
+            iPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // In summary mode the count comes from tdReminderBatches alone, but msGetClause in
             // detail mode for state "0" adds CreateReminder, a column that table lacks; that
             // filter is only applied when details are on.

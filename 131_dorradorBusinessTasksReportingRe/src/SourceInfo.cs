@@ -19,11 +19,11 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
             return sCaption;
         }
 
-        public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             string sCaption = "";
 
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfConRptInfoField1)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // The caption for a group header is looked up through the same joins, so a
                 // reminder is only named if it has at least one position; an empty result gives
@@ -45,18 +45,18 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
             // Column definition for header and details row
             // ID column(s) will be added automatically -> do not add id column here
             clsRptHeader oHeader = new clsRptHeader();
-            oHeader.gAddItem("50", "Mahnen", PublicEnums.wfEnumAligns.wfConAlignCenter);
-            oHeader.gAddItem("*", "OP-Nummer", PublicEnums.wfEnumAligns.wfConAlignLeft);
-            oHeader.gAddItem("60", "Datum", PublicEnums.wfEnumAligns.wfConAlignLeft);
-            oHeader.gAddItem("60", "Inkassoart", PublicEnums.wfEnumAligns.wfConAlignLeft);
-            oHeader.gAddItem("60", "Fälligkeit", PublicEnums.wfEnumAligns.wfConAlignLeft);
-            oHeader.gAddItem("60", "Letzte M.", PublicEnums.wfEnumAligns.wfConAlignLeft);
-            oHeader.gAddItem("30", "MS", PublicEnums.wfEnumAligns.wfConAlignLeft);
-            oHeader.gAddItem("30", "Wkz.", PublicEnums.wfEnumAligns.wfConAlignLeft);
-            oHeader.gAddItem("50", "Rechnung", PublicEnums.wfEnumAligns.wfConAlignRight);
-            oHeader.gAddItem("50", "Zahlung", PublicEnums.wfEnumAligns.wfConAlignRight);
-            oHeader.gAddItem("50", "Rest", PublicEnums.wfEnumAligns.wfConAlignRight);
-            oHeader.gAddItem("10", "!", PublicEnums.wfEnumAligns.wfConAlignCenter);
+            oHeader.gAddItem("50", "Mahnen", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignCenter);
+            oHeader.gAddItem("*", "OP-Nummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
+            oHeader.gAddItem("60", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
+            oHeader.gAddItem("60", "Inkassoart", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
+            oHeader.gAddItem("60", "Fälligkeit", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
+            oHeader.gAddItem("60", "Letzte M.", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
+            oHeader.gAddItem("30", "MS", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
+            oHeader.gAddItem("30", "Wkz.", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
+            oHeader.gAddItem("50", "Rechnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
+            oHeader.gAddItem("50", "Zahlung", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
+            oHeader.gAddItem("50", "Rest", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
+            oHeader.gAddItem("10", "!", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignCenter);
 
             oHeader.gbTranslateDescriptions(oClientInfo);
             return oHeader;
@@ -65,7 +65,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
         public Recordset grsGetRptBody(Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
         {
             Recordset rs;
-            int iPageRows = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfConPageSizeDefault);
+            int iPageRows = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // CreateRem and WaitSt are empty placeholder columns filled in below from their hidden
             // source columns; the placeholders must come before the hidden ones to keep the header
             // order.
@@ -107,7 +107,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
             int iPageSize;
             int iEntries;
             string sSQL = "";
-            iPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfConPageSizeDefault);
+            iPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 
             // The count uses the same tables and clause as the body, so it counts positions, which
@@ -139,20 +139,20 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
             decimal cSum = DataMethods.gcGetDBValue(oClientInfo, sFields, sTables, sClause, 0,
                     Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfConAlignRight);
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfConAlignRight);
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfConAlignRight);
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfConAlignRight);
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfConAlignRight);
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfConAlignRight);
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfConAlignRight);
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfConAlignRight);
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfConAlignRight);
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfConAlignRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
             // The sum sits in the eleventh of twelve cells, under the "Rest" column of the header,
             // and it is formatted to two decimals.
-            oFooter.gAddItem(DataTypeFunctions.gsFormatNumber(cSum, 2), PublicEnums.wfEnumAligns.wfConAlignRight);
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfConAlignRight);
+            oFooter.gAddItem(DataTypeFunctions.gsFormatNumber(cSum, 2), wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
 
             return oFooter;
         }

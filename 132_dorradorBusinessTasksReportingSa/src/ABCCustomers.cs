@@ -27,11 +27,11 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 		}
 
 
-		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			switch (nInfoString)
 			{
-				case PublicEnums.wfEnumRptInfoStrings.wfRptCaption4Key:
+				case wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle:
 					string sRptGroupValue = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
 					if (sRptGroupValue.bIsNullOrEmpty())
 					{
@@ -60,10 +60,10 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 				// SalesRevenue task permission.
 				nFlags = 8;
 			};
-			oHeader.gAddItem("100", "Kundennummer", PublicEnums.wfEnumAligns.wfAlignLeft, ""); //*	#Kundennummer
-			oHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfAlignLeft, ""); //*	#Kurzbezeichnung
-			oHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.wfAlignRight, ""); //*	#Umsatz
-			oHeader.gAddItem("100", "Roherlös", PublicEnums.wfEnumAligns.wfAlignRight, "", nFlags); //*	#Roherlös
+			oHeader.gAddItem("100", "Kundennummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, ""); //*	#Kundennummer
+			oHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, ""); //*	#Kurzbezeichnung
+			oHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, ""); //*	#Umsatz
+			oHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", nFlags); //*	#Roherlös
 			oHeader.gbTranslateDescriptions(oClientInfo);
 			return oHeader;
 		}
@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			string sClause2 = null;
 			string sAdditionalClause = "";
 
-			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeMedium);
+			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
 			// The sort field is spliced into the ORDER BY unquoted, so only letters, digits,
 			// underscore, dot, whitespace and commas pass; anything else falls back to class and
@@ -116,7 +116,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
 		int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeMedium);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			// Counts customers from tdCustomers alone with the same WHERE clause as the body;
 			// since the body groups by CustomerID, both yield one row per customer and the page
 			// numbers agree.

@@ -28,11 +28,11 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 		}
 
 
-		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			switch (nInfoString)
 			{
-				case PublicEnums.wfEnumRptInfoStrings.wfRptCaption4Key:
+				case wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle:
 					string sRptGroupValue = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
 					if (sRptGroupValue.bIsNullOrEmpty())
 					{
@@ -61,13 +61,13 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 				// permission, as 512 does for the three detail columns.
 				nFlags = 8;
 			};
-			oHeader.gAddItem("100", "Artikelnummer", PublicEnums.wfEnumAligns.wfAlignLeft, ""); //* #Artikelnummer
-			oHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfAlignLeft, ""); //* #Kurzbezeichnung
-			oHeader.gAddItem("100", "HSt-Nr.", PublicEnums.wfEnumAligns.wfAlignLeft, "", 512); //* #HSt-Nr.
-			oHeader.gAddItem("150", "Bezeichnung", PublicEnums.wfEnumAligns.wfAlignLeft, "", 512); //* #Bezeichnung
-			oHeader.gAddItem("150", "Bezeichnung(Zusatz)", PublicEnums.wfEnumAligns.wfAlignLeft, "", 512); //* #Bezeichnung(Zusatz)
-			oHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.wfAlignRight, ""); //*	#Umsatz
-			oHeader.gAddItem("100", "Roherlös", PublicEnums.wfEnumAligns.wfAlignRight, "", nFlags); //*	#Roherlös
+			oHeader.gAddItem("100", "Artikelnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, ""); //* #Artikelnummer
+			oHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, ""); //* #Kurzbezeichnung
+			oHeader.gAddItem("100", "HSt-Nr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512); //* #HSt-Nr.
+			oHeader.gAddItem("150", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512); //* #Bezeichnung
+			oHeader.gAddItem("150", "Bezeichnung(Zusatz)", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512); //* #Bezeichnung(Zusatz)
+			oHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, ""); //*	#Umsatz
+			oHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", nFlags); //*	#Roherlös
 			oHeader.gbTranslateDescriptions(oClientInfo);
 			return oHeader;
 		}
@@ -82,7 +82,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			string sClause2 = null;
 			string sAdditionalClause = "";
 
-			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeMedium);
+			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
 			// ProductNumber is mapped to the qualified column explicitly; other values must pass
 			// the column name check.
@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
 		int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeMedium);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			// Counts from tdProducts with the same clause as the body, which yields one row per
 			// product, so both agree on the number of pages.
 			int lCount = DataMethods.glGetDBCount(oClientInfo, "tdProducts p", msGetClause(oClientInfo, sParams));

@@ -28,11 +28,11 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 		}
 
 
-		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			switch (nInfoString)
 			{
-				case PublicEnums.wfEnumRptInfoStrings.wfRptCaption4Key:
+				case wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle:
 					string sRptGroupValue = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
 					if (sRptGroupValue.bIsNullOrEmpty())
 					{
@@ -54,9 +54,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			clsRptHeader oHeader = default(clsRptHeader);
 
 			oHeader = new clsRptHeader();
-			oHeader.gAddItem("100", "Lieferantennummer", PublicEnums.wfEnumAligns.wfAlignLeft, ""); //*	#Lieferantennummer
-			oHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfAlignLeft, ""); //*	#Kurzbezeichnung
-			oHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.wfAlignRight, ""); //*	#Umsatz
+			oHeader.gAddItem("100", "Lieferantennummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, ""); //*	#Lieferantennummer
+			oHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, ""); //*	#Kurzbezeichnung
+			oHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, ""); //*	#Umsatz
 			oHeader.gbTranslateDescriptions(oClientInfo);
 			return oHeader;
 		}
@@ -71,7 +71,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			string sClause2 = null;
 			string sAdditionalClause = "";
 
-			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeMedium);
+			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
 			// The sort field enters the ORDER BY unquoted, so it is limited to column-name
 			// characters; otherwise sorting is by class and ID.
@@ -106,7 +106,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 		int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
 
-			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeMedium);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			// Counts suppliers with the same clause as the body, which groups per SupplierID, so
 			// page counts match the body.
 			int lCount = DataMethods.glGetDBCount(oClientInfo, "tdSuppliers su", msGetClause(oClientInfo, sParams));

@@ -2,7 +2,7 @@ using System.Text.RegularExpressions;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.PublicEnums;
+using static dorrador.Sys.Main.PublicEnums;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 		{
 			string sFields;
 			string sTables;
-			string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeRptBody));
+			string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting));
 
 	    sFields = "tdCommissionGroups.CommissionGroupName as EntityCommissionGroups, " +
 	              "tdCommissionGroups.CommissionGroupName,  " +
@@ -96,7 +96,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			string sTables;
 	    sTables = "tdCommissionGroups";
 
-      sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeRptBody));
+      sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting));
       int lRecCount = DataMethods.glGetDBCount(oClientInfo, sTables, msGetClause(oClientInfo, sParams));
 
       if (lRecCount > 0)

@@ -1,7 +1,7 @@
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.PublicEnums;
+using static dorrador.Sys.Main.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using Convert = System.Convert;
@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 		{
 
       string functionReturnValue = "";
-      if (nInfoString == wfInterface.wfEnumRptInfoStrings.wfRptInfoStrGroupFooterDesc)
+      if (nInfoString == wfInterface.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
       {
         string sGroupValue = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue");
         string sDisplayString;
@@ -71,7 +71,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 		{
 			string sFields;
 			string sTables;
-			string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeRptBody));
+			string sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting));
 
 			if (XmlFunctions.gsGetXMLText(sParams, "cboViewBy") == "0")
 				sFields = "tdCommissions.ProductGroup as RptGroupProductGroup, " +
@@ -151,7 +151,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 	  
 				sTables = "tdCommissions";
 
-      sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeRptBody));
+      sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting));
       int lRecCount = DataMethods.glGetDBCount(oClientInfo, sTables, msGetClause(oClientInfo, sParams));
 
       if (lRecCount > 0)

@@ -1,7 +1,7 @@
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.PublicEnums;
+using static dorrador.Sys.Main.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using wfInterface = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
@@ -15,7 +15,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
     public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
     {
       // berechnet die Anzahl der Seiten anhand der Anzahl Datensätze pro Seite (PageSize)
-      int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeRptBody);
+      int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
       int lRecCount;
       int lPageCount = 0;
       string sTables = msGetTables();
@@ -64,7 +64,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
       sSql = msGetClause(sParams);
 
       // rs öffnen
-      rsReport = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeRptBody), sFields, sTables, sSql, sHaving, sGroupClause);
+      rsReport = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting), sFields, sTables, sSql, sHaving, sGroupClause);
 
       return rsReport;
     }

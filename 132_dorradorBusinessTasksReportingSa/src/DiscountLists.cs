@@ -18,11 +18,11 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			return Dictionary.gsTranslate(oClientInfo, "Rabattliste");
 		}
 			
-		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			string sInfoString = "";
 
-			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.EnumInfoStringGroupHeaderLeft)
+			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
 				int lDiscountList = Convert.ToInt32(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
 				Recordset rstHelp = DataMethods.grsGetDBRecordset(oClientInfo, "DiscountListDesc,DiscountListType,ValidFrom,ValidTo, ExternalDiscount", "tdDiscountLists", "DiscountListID=" + lDiscountList, "", "", DataSources.wfExternalDB2);
@@ -74,9 +74,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
 			oHeader.gAddItem("70", "Artikelnummer");
 			oHeader.gAddItem("*", "Beschreibung");
-			oHeader.gAddItem("70", "Ab Menge", PublicEnums.wfEnumAligns.EnumRight);
+			oHeader.gAddItem("70", "Ab Menge", wfIRptInterface.PublicEnums.wfEnumAligns.EnumRight);
 			oHeader.gAddItem("30", "Einheit");
-			oHeader.gAddItem("70", "Rabatt", PublicEnums.wfEnumAligns.EnumRight);
+			oHeader.gAddItem("70", "Rabatt", wfIRptInterface.PublicEnums.wfEnumAligns.EnumRight);
 			oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 
 			return oHeader;
@@ -85,7 +85,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 		Recordset IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
 			Recordset rstData;
-			System.Int32 lPageSize = Convert.ToInt32(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.EnumReport));
+			System.Int32 lPageSize = Convert.ToInt32(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 			string sOrder, sSelect;
 			string sClause;
 			string sInternalLanguage;
@@ -161,7 +161,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
 		int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			System.Int32 lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.EnumReport);
+			System.Int32 lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			System.Int32 lPageCount;
 			string sTables, sClause;
 			sClause = msGetClause(oClientInfo, sParams);

@@ -18,7 +18,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			return Dictionary.gsTranslate(oClientInfo, "Rabattlistenliste");
 		}
 			
-		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			return "";
 		}
@@ -32,7 +32,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			oHeader.gAddItem("120", "Aktionsliste");
 			oHeader.gAddItem("90", "Gültig von");
 			oHeader.gAddItem("90", "Gültig bis");
-			oHeader.gAddItem("100", "Rabatt", PublicEnums.wfEnumAligns.EnumRight);
+			oHeader.gAddItem("100", "Rabatt", wfIRptInterface.PublicEnums.wfEnumAligns.EnumRight);
 			oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 
 			return oHeader;
@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			System.Int32 lPageSize;
 			string sOrder, sSelect, sClause;
 
-			lPageSize = Convert.ToInt32(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.EnumReport));
+			lPageSize = Convert.ToInt32(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 			sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
 			sOrder = StringFunctions.Replace(sOrder, "$1.", "dl.");
 			if (sOrder != null && !Regex.IsMatch(sOrder, @"^[A-Za-z0-9_ .,]*$"))
@@ -107,7 +107,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
 		int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			System.Int32 lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.EnumReport);
+			System.Int32 lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			System.Int32 lPageCount;
 			string sTables, sClause;
 			sClause = msGetClause(oClientInfo, sParams);

@@ -4,14 +4,14 @@ using System;
 using System.Text;
 using dorrador.Sys;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Document;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
-using dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
+using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.SalesBasics
 {
@@ -56,7 +56,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
       if (System.String.IsNullOrEmpty(sLanguage))
         sLanguage = User.gsGetUserLanguage(oClientInfo, "");
 
-      if (nInfoString == wfEnumRptInfoStrings.wfRptInfoStringGroup)
+      if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle)
       {
         lPriceListID = Convert.ToInt32(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));
         rs = DataMethods.grsGetDBRecordset(oClientInfo, "PriceListDesc,PriceListType,ValidFrom,ValidTo",
@@ -188,7 +188,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
         sLanguage = User.gsGetUserLanguage(oClientInfo, "");
 
       bWWS = Editions.gbCheckUserEditions(oClientInfo,"KFM2,WWS,FIL");
-      sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfRpt));
+      sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
       sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
       sClause = msGetClause(oClientInfo, sParams);
       if (System.String.IsNullOrEmpty(sClause) == false)
@@ -381,7 +381,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
 
     {
-      Int32 lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfRpt);
+      Int32 lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
       int lRowCount;
       string sClause;
       string sTables;

@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
             string myStrWhere;
             string myStrOrderBy;
             string sInactiv = gsTranslate(oClientInfo, "Inaktiv");
-            sPageSize = Convert.ToString(glGetPageSize(oClientInfo, wfEnumPageSize.wfcfgPageSizeList));
+            sPageSize = Convert.ToString(glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting));
             myStrOrderBy = gsGetXMLText(sParams, "cboOrder");
             // The order value from the form uses "$1." as its table prefix, and it must become the
             // "pl" alias used in the FROM below.
@@ -172,7 +172,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
             string myStrFrom;
 
             // Get Pagesize
-            lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfcfgPageSizeList);
+            lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             myStrWhere = msGetClause(oClientInfo, sParams);
 
             myStrFrom = " tdPriceLists as pl";

@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
             Recordset rsInfoString;
             string sInfoText = "";
 
-            if (nInfoString == wfEnumRptInfoStrings.wfRptInfoNoAppend)
+            if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // RptGroupValue holds the value of the RptGroupPriceGroup column for the current
                 // group.
@@ -124,7 +124,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
             sActValue = "";
             sActValueRptGroup = "";
 
-            sPageSize = Convert.ToString(glGetPageSize(oClientInfo, wfEnumPageSize.wfcfgPageSizeList));
+            sPageSize = Convert.ToString(glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting));
 
             // The leading RptGroup column sets the report grouping. The ORDER BY must sort by that
             // group, then by the inner group, then by quantity, so that the blanking of repeats
@@ -233,7 +233,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
             lRecordCount = glGetDBCount(oClientInfo, "tdPriceMatrix");
             if (lRecordCount > 0)
             {
-                lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfcfgPageSizeList);
+                lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
                 // This is ceiling division. For example, 120 rows with a page size of 50 give (119
                 // / 50) + 1 = 3 pages.
                 lPageCount = (lRecordCount - 1) / lPageSize + 1;

@@ -27,7 +27,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
             int lValue;
             string sReturn = "";
 
-            if(nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings._wfRptInfoString_Header)
+            if(nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                // With chkPageBreak set, the "$PageBreak$" marker comes before the header text so
                // each representative starts on a new page.
@@ -102,7 +102,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
             int lReportMode = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboReportMode", ""));
             int lOrderID;
             int lPrevRepresentative;
-            int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.eRptPageSize);
+            int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int lOrder = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", ""));
 
             string sSQL;
@@ -450,7 +450,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
 
             if(lPageCount > 0)
             {
-               int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.eRptPageSize);
+               int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                // This is ceiling division. For example, 101 rows with a page size of 50 give (100
                // / 50) + 1 = 3 pages. Zero rows return 0 before the page size is used.
                return (lPageCount - 1) / lPageSize + 1;

@@ -33,7 +33,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
 
             switch (nInfoString)
             {
-                case wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.RptInfoGroup:
+                case wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle:
                 {
                     long lGroupValue;
                     // If the group value is missing or not numeric it stays 0, and the lookup then
@@ -159,7 +159,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
             decimal cCompletedRate = 0;
             string sRptGroupOrder = string.Empty;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeMedium);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // cCompletedRate and sRptGroupOrder are filled by msGetQuery, so it must run before
             // the ORDER BY is built.
             sSql = msGetQuery(oClientInfo, sParams, ref cCompletedRate, ref sRptGroupOrder);
@@ -394,7 +394,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
 
             if (lOutCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeMedium);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // This is ceiling division. For example, 51 rows with a page size of 25 gives 3
                 // pages. The lOutCount > 0 check keeps a count of 0 returning 0 pages.
                 return ((lOutCount - 1) / lPageSize) + 1;

@@ -32,7 +32,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
             string[] arrGroupPosDescs = null;
 
             // Gruppierung
-            if (nInfoString == Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroup)
+            if (nInfoString == Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 switch (XmlFunctions.gsGetXMLText(sParams, "cboGrouping"))
                 {
@@ -159,7 +159,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
             string sOrderBy = "";
 
             // Pagesize
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageBodySize);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             switch (XmlFunctions.gsGetXMLText(sParams, "cboGrouping"))
             {
@@ -335,7 +335,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
             if (lCount > 0)
             {
                 // Server- Einstellungen
-                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageBodySize);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
                 // Rounds the row count up to whole pages. For example, 101 rows at a page size of
                 // 50 give (101 - 1) / 50 + 1 = 3 pages, and exactly 100 rows give 2. The guard

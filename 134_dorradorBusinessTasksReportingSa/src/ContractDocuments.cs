@@ -34,10 +34,10 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			return functionReturnValue;
 		}
 
-		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 
-			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptStrGroupLabel) {
+			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle) {
 				Recordset rsLabel = default(Recordset);
 				// The group value is quoted through gs2Sql; the label assumes the lookup returns a
 				// row for every group name the body produced.
@@ -59,22 +59,22 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
 			clsRptHeader oRptHeader = new clsRptHeader();
 
-			oRptHeader.gAddItem("50", "VertragsNr", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("120", "Beschreibung", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "BelegNr", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "KundenNr", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "VertragsNr", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("120", "Beschreibung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "BelegNr", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "KundenNr", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
 			// When grouping is on, the contract type becomes the group name, so its column is left
 			// out here; this must stay in step with the SELECT in grsGetRptBody.
 			if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
 			{
-				oRptHeader.gAddItem("50", "Vertragskreis", PublicEnums.wfEnumAligns.wfAlNone);
+				oRptHeader.gAddItem("50", "Vertragskreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
 			}
-			oRptHeader.gAddItem("50", "Beginn", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Ende", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Status", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Versendet", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Erhalten", PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Beginn", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Ende", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Status", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Versendet", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Erhalten", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
 
 			oRptHeader.gbTranslateDescriptions(oClientInfo);
 
@@ -92,7 +92,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
 			// The same page size must be used in glGetRptPageCount, or the page count and the
 			// paged rows disagree.
-			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageRptAttachment);
+			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			// With chkShowGroups set, the first column must be rptGroupName so rows can be grouped
 			// by contract type.
@@ -200,7 +200,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			int lCount = 0;
 
 
-			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageRptAttachment);
+			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			string sSQLBase = "SELECT tdSalesOrderContracts.ContractID " +
 							"FROM tdSalesOrderContracts INNER JOIN tdCustomers ON tdSalesOrderContracts.CustomerID = tdCustomers.CustomerID " +

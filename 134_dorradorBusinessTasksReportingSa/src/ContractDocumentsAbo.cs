@@ -35,10 +35,10 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			return functionReturnValue;
 		}
 
-		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 
-			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptStrGroupLabel) {
+			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle) {
 				Recordset rsLabel = default(Recordset);
 				// The group label lookup expects one row per contract type name; RptGroupValue is
 				// quoted via gs2Sql.
@@ -61,32 +61,32 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
 			clsRptHeader oRptHeader = new clsRptHeader();
 
-			oRptHeader.gAddItem("50", "VertragsNr", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("120", "Beschreibung", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "BelegNr", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "KundenNr", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("*", "Matchcode", PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "VertragsNr", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("120", "Beschreibung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "BelegNr", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "KundenNr", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("*", "Matchcode", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
 			// Column list must line up with the SELECT order in grsGetRptBody, including the
 			// contract type column dropped when grouping.
 			if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
 			{
-				oRptHeader.gAddItem("50", "Vertragskreis", PublicEnums.wfEnumAligns.wfAlNone);
+				oRptHeader.gAddItem("50", "Vertragskreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
 			}
-			oRptHeader.gAddItem("50", "Beginn", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Ende", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Status", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Versendet", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Erhalten", PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Beginn", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Ende", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Status", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Versendet", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Erhalten", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
 			// The change columns follow the body's SELECT order: contract, then address, then
 			// contact.
-			oRptHeader.gAddItem("50", "Geändert Am", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Geändert Von", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "AdressNr", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Adr-Änderung Am", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Adr-Änderung Von", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Ansprechpartner", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Asp-Änderung Am", PublicEnums.wfEnumAligns.wfAlNone);
-			oRptHeader.gAddItem("50", "Asp-Änderung Von", PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Geändert Am", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Geändert Von", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "AdressNr", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Adr-Änderung Am", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Adr-Änderung Von", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Ansprechpartner", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Asp-Änderung Am", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
+			oRptHeader.gAddItem("50", "Asp-Änderung Von", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
 
 			oRptHeader.gbTranslateDescriptions(oClientInfo);
 
@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			Recordset rsBody = default(Recordset);
 
 			// Must match the page size used in glGetRptPageCount so both agree on paging.
-			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageRptAttachment);
+			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
 			{
@@ -250,7 +250,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			int lCount = 0;
 
 
-			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageRptAttachment);
+			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			//Query für zusätzliche Einträge angepasst. (siehe grsGetRptBody)
 			string sSQLBase = "SELECT tdSalesOrderContracts.ContractID " +

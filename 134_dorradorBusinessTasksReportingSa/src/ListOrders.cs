@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 		
 		public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
-			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoStringInfoLine) {
+			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle) {
 				string sInfoString = "$EntityContracts$";
 				// The group value is the contract ID selected as RptGroupValue in line mode; a
 				// missing or unreadable value is passed through glCInt before it is built into the
@@ -98,7 +98,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 		{
 			// Body and page count read the same page-size setting, so the pages delivered here
 			// match the count from glGetRptPageCount.
-			int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPSPrintSalesOrders);
+			int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			Sys.Data.Recordset oRS = Sys.Data.DataMethods.grsGetDBRecordsetPage
 			(
 				oClientInfo, lPage, lPageSize, msGetFields(oClientInfo, sParams), msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams),
@@ -156,7 +156,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 		public int glGetRptPageCount(Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
 			int lRecords = 0;
-			int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPSPrintSalesOrders);
+			int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			// The count runs the full unpaged query with the same fields, tables, clause, group
 			// and order as the body.
 			Sys.Data.FastRecordset oFRS = Sys.Data.DataMethods.gfrsGetFastRecordset

@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == wfEnumRptInfoStrings.Grouping)
+            if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 string sSql;
                 Recordset oRecordset;
@@ -110,7 +110,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
             bool bShowGroups = false;
 
             sCurrency = XmlFunctions.gsGetXMLText(sParams, "cboCurrency");
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageReporting);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             if (XmlFunctions.gsGetXMLText(sParams, "chkShowGroups").bIsNullOrEmpty())
             {
@@ -249,7 +249,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
             int lPageSize;
             int lCount;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageReporting);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             Recordset oRecordset;
             string sSql;
 

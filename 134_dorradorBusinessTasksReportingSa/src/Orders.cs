@@ -26,11 +26,11 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 				return SysMain.Dictionary.gsTranslate(oClientInfo,"Vorlagebelegliste mit Belegpositionen");
 		}
 
-		public String gsGetRptInfoString(ClientInfo oClientInfo, String sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public String gsGetRptInfoString(ClientInfo oClientInfo, String sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			Recordset rs;
 
-			if (wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfEnumRptInfoGroupEntity == nInfoString)
+			if (wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle == nInfoString)
 			{
 				long lOrderID;
 				// If RptGroupValue does not parse, lOrderID stays 0 and the lookup uses OrderID 0.
@@ -55,40 +55,40 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			clsRptHeader oHead = new clsRptHeader();
 			if (XmlFunctions.gsGetXMLText(sParams, "chkShowOrderPos", "").bIsNullOrEmpty())
 			{
-				oHead.gAddItem( "50", "Beleg-Nr", PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
-				oHead.gAddItem( "50", "Datum", PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
-				oHead.gAddItem( "50", "KundenNr.", PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
-				oHead.gAddItem( "*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
-				oHead.gAddItem( "30", "WKZ", PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
-				oHead.gAddItem( "50", "Netto", PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
+				oHead.gAddItem( "50", "Beleg-Nr", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
+				oHead.gAddItem( "50", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
+				oHead.gAddItem( "50", "KundenNr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
+				oHead.gAddItem( "*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
+				oHead.gAddItem( "30", "WKZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
+				oHead.gAddItem( "50", "Netto", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
 			
-				oHead.gAddItem( "50", "Steuer", PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
-				oHead.gAddItem( "50", "Brutto", PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
+				oHead.gAddItem( "50", "Steuer", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
+				oHead.gAddItem( "50", "Brutto", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
 				// These four columns must match the extra Order columns that the body selects
 				// under the same checkbox.
 				if (XmlFunctions.gsGetXMLText(sParams, "chkShowOrderCurr", "").bIsNotNullOrEmpty())
 				{
-					oHead.gAddItem("30", "Wkz. Beleg", PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
-                    oHead.gAddItem("50", "Netto Beleg", PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
+					oHead.gAddItem("30", "Wkz. Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
+                    oHead.gAddItem("50", "Netto Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
 
-                    oHead.gAddItem("50", "Steuer Beleg", PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
-                    oHead.gAddItem("50", "Brutto Beleg", PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
+                    oHead.gAddItem("50", "Steuer Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
+                    oHead.gAddItem("50", "Brutto Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
 				}
 			}
 			else
 			{
-				oHead.gAddItem( "30", "PosNr", PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
-				oHead.gAddItem( "50", "ArtikelNr.", PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
-				oHead.gAddItem( "*", "Bezeichnung", PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
-				oHead.gAddItem( "30", "ME", PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
-				oHead.gAddItem( "50", "Menge", PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
+				oHead.gAddItem( "30", "PosNr", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
+				oHead.gAddItem( "50", "ArtikelNr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
+				oHead.gAddItem( "*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
+				oHead.gAddItem( "30", "ME", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
+				oHead.gAddItem( "50", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
 	
-				oHead.gAddItem( "30", "WKZ", PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
-				oHead.gAddItem( "50", "Einzelpreis", PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
-				oHead.gAddItem( "30", "PE", PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
+				oHead.gAddItem( "30", "WKZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignLeft, "", 0);
+				oHead.gAddItem( "50", "Einzelpreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
+				oHead.gAddItem( "30", "PE", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
 			
-				oHead.gAddItem( "50", "Rabatt", PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
-				oHead.gAddItem( "50", "Gesamtpreis", PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
+				oHead.gAddItem( "50", "Rabatt", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
+				oHead.gAddItem( "50", "Gesamtpreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfEnumAlignRight, "", 0);
 			}
 			// Column titles are given in German and translated here for the client.
 			oHead.gbTranslateDescriptions(oClientInfo, "", "*");
@@ -107,7 +107,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			sCurr=XmlFunctions.gsGetXMLText(sParams, "cboCurrency", "");
 
 			//Satzanzahl holen
-			lPageSize = SysMain.Settings.glGetPageSize(oClientInfo, SysMain.PublicEnums.wfEnumPageSize.wfPageSizeEntry);
+			lPageSize = SysMain.Settings.glGetPageSize(oClientInfo, SysMain.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			if (XmlFunctions.gsGetXMLText(sParams, "chkShowOrderPos", "").bIsNullOrEmpty())
 			{
@@ -276,7 +276,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			int lCount=0;
 
 			//Satzanzahl holen
-			lPageSize = SysMain.Settings.glGetPageSize(oClientInfo, SysMain.PublicEnums.wfEnumPageSize.wfPageSizeEntry);
+			lPageSize = SysMain.Settings.glGetPageSize(oClientInfo, SysMain.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			if (XmlFunctions.gsGetXMLText(sParams, "chkShowOrderPos", "").bIsNullOrEmpty())
 				sSQL="SELECT Count(tdSalesOrders.OrderID) AS Anzahl FROM tdSalesOrders ";
 			else

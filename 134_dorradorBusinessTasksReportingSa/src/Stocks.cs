@@ -44,7 +44,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
         }
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptGroupDescription)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 return XmlFunctions.gsGetXMLText(sParams, "RptGroupValue");
             }
@@ -54,30 +54,30 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
         {
             clsRptHeader oItem = new clsRptHeader();
 
-            PublicEnums.wfEnumStyles nCreateBackup = PublicEnums.wfEnumStyles.wfStyleDefault;
+            wfIRptInterface.PublicEnums.wfEnumStyles nCreateBackup = wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleDefault;
 
             // Without SalesRevenue permission the margin columns are hidden, though the body still
             // fills them.
             if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
             {
-                nCreateBackup = PublicEnums.wfEnumStyles.wfStyleHide;
+                nCreateBackup = wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHide;
             }
 
             if (XmlFunctions.gsGetXMLText(sParams, "chkShowDetails").bIsNullOrEmpty())
             {
                 oItem.gAddItem("40%", "Zeitraum");
-                oItem.gAddItem("40%", "Umsatz", PublicEnums.wfEnumAligns.wfAlignRight);
-                oItem.gAddItem("5%", "Roherlös", PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nCreateBackup);
-                oItem.gAddItem("5%", "Roherlös %", PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nCreateBackup);
+                oItem.gAddItem("40%", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                oItem.gAddItem("5%", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nCreateBackup);
+                oItem.gAddItem("5%", "Roherlös %", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nCreateBackup);
             }
             else
             {
                 oItem.gAddItem("50", "VertragsNr");
                 oItem.gAddItem("50", "KundenNr");
                 oItem.gAddItem("*", "Kurzbezeichnung");
-                oItem.gAddItem("80", "Umsatz", PublicEnums.wfEnumAligns.wfAlignRight);
-                oItem.gAddItem("80", "Roherlös", PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nCreateBackup);
-                oItem.gAddItem("80", "Roherlös %", PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nCreateBackup);
+                oItem.gAddItem("80", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                oItem.gAddItem("80", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nCreateBackup);
+                oItem.gAddItem("80", "Roherlös %", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nCreateBackup);
             }
 
             oItem.gbTranslateDescriptions(oClientInfo, "", "*");
@@ -691,7 +691,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
             rsSQL.Close();
             rsSQL = null;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeStandard);
+            lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // Number of pages, rounded up. Example: 25 slots with a page size of 10 gives 3.
             iMaxPage = ((lTotal - 1) / lPageSize) + 1;
@@ -1045,7 +1045,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
             int lPageSize, lTotal;
-            lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeStandard);
+            lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             lTotal = mlGetTimeRange(oClientInfo, sParams);
 

@@ -43,11 +43,11 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
             return rptCaption;
         }
 
-        public string gsGetRptInfoString(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             // Only the group header gets text, namely the current group value. All other info
             // strings are empty.
-            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.infoGroupHeader)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
                 return XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
             else
                 return "";
@@ -206,7 +206,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
             oSourceRs = null;
             // This must use the same page size as glGetRptPageCount, so that page numbers map onto
             // the same periods.
-            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wflngPageHorz);
+            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // Page -1 returns all periods in one recordset. Page 1 starts at the range start
             // without any offset.
@@ -407,7 +407,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
         public int glGetRptPageCount(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wflngPageHorz);
+            int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int lTimeRange = mlGetTimeRange(oClientInfo, sParams);
 
             // Example: 25 periods with page size 10 give (25 - 1) / 10 + 1 = 3 pages. No periods,

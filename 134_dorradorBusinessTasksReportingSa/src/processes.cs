@@ -39,7 +39,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             // Info String der Berichtsfussleiste
-            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.RPT_INFO_STRING_RPT_GROUP_VALUE)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 Recordset rs;
                 // The group value is forced through glCInt, so only an integer reaches the SQL
@@ -122,7 +122,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
             string strSort = "";
             string sCurrWish = XmlFunctions.gsGetXMLText(sParams, "cboCurrency", "");
 
-            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.RPT_PAGE_SIZE_LITE_HIGH);
+            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             if (XmlFunctions.gsGetXMLText(sParams, "chkDetails", "").bIsNullOrEmpty())
             {
@@ -260,7 +260,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
 
             int lPageSize;
-            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.RPT_PAGE_SIZE_LITE_HIGH);
+            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int lCount;
             if (XmlFunctions.gsGetXMLText(sParams, "chkDetails", "").bIsNullOrEmpty())
             {

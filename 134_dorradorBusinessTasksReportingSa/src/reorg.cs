@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             // Info String der Berichtsfussleiste
-            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.RPT_INFO_STRING_RPT_GROUP_VALUE)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 Recordset rs;
                 // A missing group value defaults to 0 before the glCInt conversion.
@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
             string strSQL;
             int lPageSize;
-            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.RPT_PAGE_SIZE_LITE_HIGH);
+            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             // Inner joins drop report positions whose order or order position no longer exists,
             // while the page count still counts them.
@@ -106,7 +106,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
             int lPageSize;
-            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.RPT_PAGE_SIZE_LITE_HIGH);
+            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // Counts rows of the report position table alone, using the same filter as the body.
             int lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdSalesOrderContractsAdminReportPos",
                     msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);

@@ -72,7 +72,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
             var bShowName = dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowName", ""));
             String sFROM, sSELECT, sORDERBY, sWHERE;
 
-            var lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeGeneralList);
+            var lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             sFROM = msTables(oClientInfo, sParams);
             sSELECT = "so.BookingDate, sot.TypeInitials, so.OrderID AS EntitySalesOrders, so.OrderNumber, ";
             sSELECT += " c.CustomerID AS EntityCustomers, c.CustomerNumber, ";
@@ -105,7 +105,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 
         public int glGetRptPageCount(ClientInfo oClientInfo, String sParams, ref string sInfoText)
         {
-            var lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeGeneralList);
+            var lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             var lCount = DataMethods.glGetDBCount(oClientInfo, msTables(oClientInfo, sParams),
                 msGetClause(oClientInfo, sParams), "*");
             if (lCount > 0)

@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
         public Recordset grsGetRptBody(ClientInfo oClientInfo, String sParams, int lPage)
         {
             Recordset recordset;
-            var pagesize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeGeneralList);
+            var pagesize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             var sOrderBy = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "h.SalesDate");
             if (sOrderBy == null || !Regex.IsMatch(sOrderBy, @"^[\w.,\s]+$"))
                 sOrderBy = "h.SalesDate";
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 
         public int glGetRptPageCount(ClientInfo oClientInfo, String sParams, ref string sInfoText)
         {
-            var pagesize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeGeneralList);
+            var pagesize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             var count = DataMethods.glGetDBCount(oClientInfo,
                 " tdStatSalesOrderHistory AS h" +
                 " INNER JOIN tdSalesOrderTypes AS t" +

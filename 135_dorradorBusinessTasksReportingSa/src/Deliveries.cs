@@ -10,7 +10,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
     public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString) {
       string val = string.Empty;
       // Only the second info string carries text, and it shows the customer of the current group.
-      if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfInfoString2) {
+      if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle) {
         string vntGroupValue = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
         val = Dictionary.gsTranslate(oClientInfo, "Kunde") + ": " + Entities.gsGetEntityDesc(oClientInfo, "Customers",
           (object)vntGroupValue, Entities.PublicEnums.wfEnumEntityDescType.wfDescFull);
@@ -39,7 +39,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
     }
     public Sys.Data.Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage) {
       string sTable = "SalesHistoryDeliveries";
-      int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeList);
+      int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
       // The sort starts with the customer number so that all lines of one customer are contiguous
       // and the per-customer group footer follows a single block of lines.
       Recordset rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, msGetFields(Currencies.gsCurrUnitInternal(oClientInfo)),
@@ -65,7 +65,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
       return oGetFooter(oClientInfo, sParams, null);
     }
     public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText) {
-      int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeList);
+      int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
       int lRecords = DataMethods.glGetDBCount(oClientInfo, msGetTables(), msGetClause(oClientInfo, sParams));
 
       if (lRecords > 0) {

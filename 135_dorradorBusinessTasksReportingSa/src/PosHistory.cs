@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
             return gsTranslate(oClientInfo, "Positionskartei - Verkauf");
         }
 
-        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             return "";
         }
@@ -34,57 +34,57 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
         public dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
         {
             clsRptHeader oRptHeader = new clsRptHeader();
-            oRptHeader.gAddItem("70", "Datum", PublicEnums.wfEnumAligns.wfAlignLeft);
-            oRptHeader.gAddItem("70", "Belegart", PublicEnums.wfEnumAligns.wfAlignLeft);
-            oRptHeader.gAddItem("70", "Belegnr.", PublicEnums.wfEnumAligns.wfAlignLeft);
-            oRptHeader.gAddItem("70", "Kundengruppe", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("70", "Kundennr.", PublicEnums.wfEnumAligns.wfAlignLeft);
-            oRptHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfAlignLeft);
-            oRptHeader.gAddItem("70", "Projektnr.", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("50", "Pos-Nr.", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("70", "Artikelgruppe", PublicEnums.wfEnumAligns.wfAlignLeft, "",
+            oRptHeader.gAddItem("70", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+            oRptHeader.gAddItem("70", "Belegart", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+            oRptHeader.gAddItem("70", "Belegnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+            oRptHeader.gAddItem("70", "Kundengruppe", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("70", "Kundennr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+            oRptHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+            oRptHeader.gAddItem("70", "Projektnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("50", "Pos-Nr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("70", "Artikelgruppe", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "",
                 PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("70", "Artikelnr.", PublicEnums.wfEnumAligns.wfAlignLeft);
-            oRptHeader.gAddItem("*", gsGetXMLText(sParams, "chkUsePosDesc", "").bIsNotNullOrEmpty() ? "Bezeichnung" : "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfAlignLeft);
-            oRptHeader.gAddItem("150", "Pos-Bez.1", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("150", "Pos-Bez.2", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("250", "Positionslangtext", PublicEnums.wfEnumAligns.wfAlignLeft, "",
+            oRptHeader.gAddItem("70", "Artikelnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+            oRptHeader.gAddItem("*", gsGetXMLText(sParams, "chkUsePosDesc", "").bIsNotNullOrEmpty() ? "Bezeichnung" : "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+            oRptHeader.gAddItem("150", "Pos-Bez.1", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("150", "Pos-Bez.2", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("250", "Positionslangtext", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "",
                 PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("50", "Menge", PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_SUM);
-            oRptHeader.gAddItem("50", "Einheit", PublicEnums.wfEnumAligns.wfAlignLeft);
-            oRptHeader.gAddItem("50", "Einzelpreis", PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
-            oRptHeader.gAddItem("40", "Wkz", PublicEnums.wfEnumAligns.wfAlignLeft);
-            oRptHeader.gAddItem("30", "PE", PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
-            oRptHeader.gAddItem("50", "Rabatt", PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
-            oRptHeader.gAddItem("100", "VK (in " + dorrador.Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")", PublicEnums.wfEnumAligns.wfAlignRight);
-            oRptHeader.gAddItem("50", "Gesamtpreis", PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD | PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
-            oRptHeader.gAddItem("50", "Gesamtrabatt", PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD | PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
-            oRptHeader.gAddItem("100", "Gesamt P-R", PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD | PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
-            oRptHeader.gAddItem("130", "Gesamt-VK", PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD | PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
+            oRptHeader.gAddItem("50", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_SUM);
+            oRptHeader.gAddItem("50", "Einheit", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+            oRptHeader.gAddItem("50", "Einzelpreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
+            oRptHeader.gAddItem("40", "Wkz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
+            oRptHeader.gAddItem("30", "PE", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
+            oRptHeader.gAddItem("50", "Rabatt", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
+            oRptHeader.gAddItem("100", "VK (in " + dorrador.Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+            oRptHeader.gAddItem("50", "Gesamtpreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD | PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
+            oRptHeader.gAddItem("50", "Gesamtrabatt", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD | PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
+            oRptHeader.gAddItem("100", "Gesamt P-R", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD | PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
+            oRptHeader.gAddItem("130", "Gesamt-VK", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD | PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL);
             msColDescEK = "EK (in " + dorrador.Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")";
-            oRptHeader.gAddItem("100", msColDescEK, PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("80", "Liefertermin", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("80", "Kostenstelle", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("80", "Kostenträger", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("90", "HSt.-Nummer", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("90", "Artikeleinzelwert", PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("90", "Hersteller", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("90", "Zolltarifnr.", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("90", "Lieferland", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("90", "Herkunftsland", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("50", "Einzelgewicht", PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_SUM | PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD | PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL | PublicEnums.wfEnumHeadersRptFlags.HRF_FORMAT_WEIGHT);
-            oRptHeader.gAddItem("30", "GE", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD | PublicEnums.wfEnumHeadersRptFlags.HRF_FORMAT_WEIGHT);
-            oRptHeader.gAddItem("50", "Nettogewicht", PublicEnums.wfEnumAligns.wfAlignRight, "",
+            oRptHeader.gAddItem("100", msColDescEK, wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("80", "Liefertermin", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("80", "Kostenstelle", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("80", "Kostenträger", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("90", "HSt.-Nummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("90", "Artikeleinzelwert", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("90", "Hersteller", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("90", "Zolltarifnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("90", "Lieferland", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("90", "Herkunftsland", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("50", "Einzelgewicht", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeadersRptFlags.HRF_SUM | PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD | PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL | PublicEnums.wfEnumHeadersRptFlags.HRF_FORMAT_WEIGHT);
+            oRptHeader.gAddItem("30", "GE", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD | PublicEnums.wfEnumHeadersRptFlags.HRF_FORMAT_WEIGHT);
+            oRptHeader.gAddItem("50", "Nettogewicht", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "",
                 PublicEnums.wfEnumHeadersRptFlags.HRF_SUM | PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD | PublicEnums.wfEnumHeadersRptFlags.HRF_METHOD_MANUAL | PublicEnums.wfEnumHeadersRptFlags.HRF_FORMAT_WEIGHT);
-            oRptHeader.gAddItem("80", "Vertreternr.", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("100", "Vertreter", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("50", "Belegherkunft", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("150", "Lief. Name", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("150", "Lief. Name2", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("150", "Lief. Straße", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("150", "Lief. Straße2", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("80", "Lief. PLZ", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
-            oRptHeader.gAddItem("150", "Lief. Ort", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("80", "Vertreternr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("100", "Vertreter", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("50", "Belegherkunft", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("150", "Lief. Name", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("150", "Lief. Name2", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("150", "Lief. Straße", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("150", "Lief. Straße2", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("80", "Lief. PLZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
+            oRptHeader.gAddItem("150", "Lief. Ort", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeadersRptFlags.HRF_HIDDEN_STD);
 
             ReportingTools.gAddAttributeColumns(oClientInfo, 3100, oRptHeader, true, "sop.OrderPosID", ref sAttrFields, ref sAttrTables);
 
@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
             else if (ReportingTools.gbSettingShowCol(oClientInfo, reportName, "Lief. Straße", true)) showExtraColumns = true;
             else if (ReportingTools.gbSettingShowCol(oClientInfo, reportName, "Lief. Straße2", true)) showExtraColumns = true;
 
-            int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.PS_PRINT);
+            int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sQry = "SELECT h.SalesDate, t.TypeInitials, h.OrderID AS EntitySalesOrders, h.OrderNumber,";
             sQry += (showExtraColumns) ? "cg.CustomerGroupDesc," : "NULL AS CustomerGroupDesc,";
             sQry += "   h.CustomerID AS EntityCustomers, c.CustomerNumber, a.Matchcode,  " +
@@ -225,7 +225,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.PS_PRINT);
+            int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int lItemCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, " tdStatSalesOrderHistory AS h " +
                     " INNER JOIN tdStatSalesOrderPosHistory AS hp ON h.OrderID = hp.OrderID" +
                     " INNER JOIN tdProducts AS p ON hp.ProductID = p.ProductID" +

@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 			string sClause;
 			string sOrder;
 
-			int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.Report);
+			int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			sFields = " h.SalesDate, t.TypeInitials, h.OrderID AS EntitySalesOrders, h.OrderNumber, o.Memotext, o.ReferenceText,  o.ReferenceSign, o.ReferenceOrderNumber, ";
 			if (dorrador.Sys.Permissions.Editions.gbCheckUserEditions(oClientInfo, "WWS")){
@@ -146,7 +146,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 			int lPageSize;
 			int lCount, lPageCount;
 
-			lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.Report);
+			lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			sClause = msGetClause(oClientInfo, sParams);
 
 			lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, " tdStatSalesOrderHistory AS h    INNER JOIN tdStatSalesOrderPosHistory AS hp ON h.OrderID = hp.OrderID   INNER JOIN tdCustomers AS c ON h.CustomerID = c.CustomerID   INNER JOIN tdAddresses AS a ON c.AddressID = a.AddressID   INNER JOIN tdSalesOrderTypes AS t ON h.OrderType = t.OrderType LEFT JOIN tdSalesOrders AS o ON h.OrderID = o.OrderID LEFT JOIN tdSalesOrderGroups sg ON sg.SalesOrderGroupName = o.SalesOrderGroup", sClause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);

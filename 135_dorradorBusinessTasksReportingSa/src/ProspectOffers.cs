@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
         {
             // The group value sent in per-line mode is the OrderID that grsGetRptBody returns as
             // rptGroupValue, so the caption under each group describes one offer document.
-            if (nInfoString == wfEnumRptInfoStrings.InfoStringUnderHeader && XmlFunctions.gsGetXMLText(sParams, "chkPositions", "") == "-1")
+            if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle && XmlFunctions.gsGetXMLText(sParams, "chkPositions", "") == "-1")
             {
                 string sIDs = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "0");
                 // glCInt forces the group value to an integer before it goes into the SQL text, so
@@ -81,7 +81,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfEnumPageSizeReport);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             bool bPositions = XmlFunctions.gsGetXMLText(sParams, "chkPositions", "") == "-1";
             string sSQL;
             if(bPositions)
@@ -182,7 +182,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
                      msGetClause(oClientInfo, sParams));
             if (lItemCount > 0)
             {
-                int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfEnumPageSizeReport);
+                int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
                 // Integer ceiling division. For example, 101 rows at a page size of 50 gives
                 // (100/50)+1 = 3 pages, and exactly 100 rows gives 2.
                 return ((lItemCount - 1) / lPageSize) + 1;

@@ -58,7 +58,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
             string sFields, sTables, sClauses, sSort;
             var bShowName = XmlFunctions.gsGetXMLText(sParams, "chkShowName", "").bIsNotNullOrEmpty();
 
-            lPageItems = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfEnumPageSizeReport);
+            lPageItems = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             sTables = msTables(oClientInfo, sParams);
             sFields = "so.BookingDate, sot.TypeInitials, so.OrderID AS EntitySalesOrders, so.OrderNumber,  c.CustomerID AS EntityCustomers, c.CustomerNumber, ";
             if (bShowName)
@@ -86,7 +86,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
             int lPageItems, lItemCount;
-            lPageItems = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfEnumPageSizeReport);
+            lPageItems = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             lItemCount = DataMethods.glGetDBCount(oClientInfo, msTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams));
             if (lItemCount > 0)
                 return ((lItemCount - 1) / lPageItems) + 1;

@@ -41,7 +41,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       return sCaption;
     }
 
-    public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+    public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
     {
       return "";
     }
@@ -65,44 +65,44 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       switch (XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0"))
       {
         case "0":
-          oRptHeader.gAddItem("100", "Kundengruppe", PublicEnums.wfEnumAligns.TextLeft);
-          oRptHeader.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.TextLeft);
-          oRptHeader.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
-          oRptHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.NumbersRight);
-          oRptHeader.gAddItem("100", "Roherlös", PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
-          oRptHeader.gAddItem("100", "Roherlös %", PublicEnums.wfEnumAligns.NumbersRight, "", bStylePercentage);
+          oRptHeader.gAddItem("100", "Kundengruppe", wfIRptInterface.PublicEnums.wfEnumAligns.TextLeft);
+          oRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.TextLeft);
+          oRptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
+          oRptHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
+          oRptHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
+          oRptHeader.gAddItem("100", "Roherlös %", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", bStylePercentage);
           break;
 
         case "1":
-          oRptHeader.gAddItem("70", "KundenGr", PublicEnums.wfEnumAligns.TextLeft);
-          oRptHeader.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.TextLeft);
-          oRptHeader.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
-          oRptHeader.gAddItem("70", "Vergl.Menge", PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
-          if (bCompareMargins) oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
-          oRptHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.NumbersRight);
-          oRptHeader.gAddItem("70", "Vergl.Umsatz", PublicEnums.wfEnumAligns.NumbersRight);
-          if (bCompareMargins) oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.NumbersRight);
-          oRptHeader.gAddItem("70", "Roherlös", PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
-          oRptHeader.gAddItem("70", "Vergl.Erlös", PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
-          if (bCompareMargins) oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
-          oRptHeader.gAddItem("70", "Roherlös %", PublicEnums.wfEnumAligns.NumbersRight, "", bStylePercentage);
-          oRptHeader.gAddItem("90", "Vergl.Erlös %", PublicEnums.wfEnumAligns.NumbersRight, "", bStylePercentage);
+          oRptHeader.gAddItem("70", "KundenGr", wfIRptInterface.PublicEnums.wfEnumAligns.TextLeft);
+          oRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.TextLeft);
+          oRptHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
+          oRptHeader.gAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
+          if (bCompareMargins) oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
+          oRptHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
+          oRptHeader.gAddItem("70", "Vergl.Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
+          if (bCompareMargins) oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
+          oRptHeader.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
+          oRptHeader.gAddItem("70", "Vergl.Erlös", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
+          if (bCompareMargins) oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
+          oRptHeader.gAddItem("70", "Roherlös %", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", bStylePercentage);
+          oRptHeader.gAddItem("90", "Vergl.Erlös %", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", bStylePercentage);
           break;
 
         case "2":
-          oRptHeader.gAddItem("70", "KundenGr", PublicEnums.wfEnumAligns.TextLeft);
-          oRptHeader.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.TextLeft);
-          oRptHeader.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
-          oRptHeader.gAddItem("70", "Planmenge", PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
-          if (bCompareMargins) oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
-          oRptHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.NumbersRight);
-          oRptHeader.gAddItem("70", "Planumsatz", PublicEnums.wfEnumAligns.NumbersRight);
-          if (bCompareMargins) oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.NumbersRight);
-          oRptHeader.gAddItem("70", "Roherlös", PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
-          oRptHeader.gAddItem("70", "Planerlös", PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
-          if (bCompareMargins) oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
-          oRptHeader.gAddItem("70", "Roherlös %", PublicEnums.wfEnumAligns.NumbersRight, "", bStylePercentage);
-          oRptHeader.gAddItem("90", "Vergl.Erlös %", PublicEnums.wfEnumAligns.NumbersRight, "", bStylePercentage);
+          oRptHeader.gAddItem("70", "KundenGr", wfIRptInterface.PublicEnums.wfEnumAligns.TextLeft);
+          oRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.TextLeft);
+          oRptHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
+          oRptHeader.gAddItem("70", "Planmenge", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
+          if (bCompareMargins) oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", mnQuantityStyle(oClientInfo));
+          oRptHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
+          oRptHeader.gAddItem("70", "Planumsatz", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
+          if (bCompareMargins) oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
+          oRptHeader.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
+          oRptHeader.gAddItem("70", "Planerlös", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
+          if (bCompareMargins) oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", bStyleMargin);
+          oRptHeader.gAddItem("70", "Roherlös %", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", bStylePercentage);
+          oRptHeader.gAddItem("90", "Vergl.Erlös %", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight, "", bStylePercentage);
           break;
       }
 
@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       string SQL, sCurrencyMultiplier;
 
       SQL = "";
-      nPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.ReportTable);
+      nPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
       sCompValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
       sCompMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
       string sPeriodExpression;
@@ -230,54 +230,54 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       }
 
       oRptFooter = new clsRptFooter();
-      oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.NumbersRight);
-      oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.NumbersRight);
+      oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
+      oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
       if (mbQuantity(oClientInfo))
       {
-        oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsActual.get_Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.NumbersRight);
+        oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsActual.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
         if (sCompValues != "0")
         {
-          oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsBudget.get_Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.NumbersRight);
+          oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsBudget.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
           if (sCompMode != "0")
-            oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRecordSetTotalsActual.get_Fields("SumQuantity").cValue, oRecordSetTotalsBudget.get_Fields("SumQuantity").cValue, sCompMode), "#,##0.00"), PublicEnums.wfEnumAligns.NumbersRight);
+            oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRecordSetTotalsActual.get_Fields("SumQuantity").cValue, oRecordSetTotalsBudget.get_Fields("SumQuantity").cValue, sCompMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
         }
       }
-      oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsActual.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.NumbersRight);
+      oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsActual.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
       if (sCompValues != "0")
       {
-        oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsBudget.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.NumbersRight);
+        oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsBudget.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
         if (sCompMode != "0")
-          oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRecordSetTotalsActual.get_Fields("SumTurnover").cValue, oRecordSetTotalsBudget.get_Fields("SumTurnover").cValue, sCompMode), "#,##0.00"), PublicEnums.wfEnumAligns.NumbersRight);
+          oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRecordSetTotalsActual.get_Fields("SumTurnover").cValue, oRecordSetTotalsBudget.get_Fields("SumTurnover").cValue, sCompMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
       }
       if (Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
       {
-        oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsActual.get_Fields("SumRevenue").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.NumbersRight);
+        oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsActual.get_Fields("SumRevenue").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
         if (sCompValues != "0")
         {
-          oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsBudget.get_Fields("SumRevenue").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.NumbersRight);
+          oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsBudget.get_Fields("SumRevenue").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
           if (sCompMode != "0")
-            oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRecordSetTotalsActual.get_Fields("SumRevenue").cValue, oRecordSetTotalsBudget.get_Fields("SumRevenue").cValue, sCompMode), "#,##0.00"), PublicEnums.wfEnumAligns.NumbersRight);
+            oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRecordSetTotalsActual.get_Fields("SumRevenue").cValue, oRecordSetTotalsBudget.get_Fields("SumRevenue").cValue, sCompMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
           if (ReportingTools.gbSettingShowCol(oClientInfo, "SalesTurnoverCustomerGroups", "Roherlös %"))
           {
             if (oRecordSetTotalsActual.get_Item("SumTurnover").cValue != 0)
-              oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsActual.get_Item("SumRevenue").cValue * 100 / (oRecordSetTotalsActual.get_Item("SumTurnover").cValue), "#,##0.00"), PublicEnums.wfEnumAligns.NumbersRight);
+              oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsActual.get_Item("SumRevenue").cValue * 100 / (oRecordSetTotalsActual.get_Item("SumTurnover").cValue), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
             else
-              oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.NumbersRight);
+              oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
           }
           if (ReportingTools.gbSettingShowCol(oClientInfo, "SalesTurnoverCustomerGroups", "Vergl.Erlös %"))
           {
             if (oRecordSetTotalsBudget.get_Item("SumTurnover").cValue != 0)
-              oRptFooter.gAddItem(StringFunctions.Format((oRecordSetTotalsBudget.get_Item("SumRevenue").cValue * 100) / (oRecordSetTotalsBudget.get_Item("SumTurnover").cValue), "#,##0.00"), PublicEnums.wfEnumAligns.NumbersRight);
+              oRptFooter.gAddItem(StringFunctions.Format((oRecordSetTotalsBudget.get_Item("SumRevenue").cValue * 100) / (oRecordSetTotalsBudget.get_Item("SumTurnover").cValue), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
             else
-              oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.NumbersRight);
+              oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
           }
         }
         else if (ReportingTools.gbSettingShowCol(oClientInfo, "SalesTurnoverCustomerGroups", "Roherlös %"))
         {
           if (oRecordSetTotalsActual.get_Item("SumTurnover").cValue != 0)
-            oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsActual.get_Item("SumRevenue").cValue * 100 / (oRecordSetTotalsActual.get_Item("SumTurnover").cValue), "#,##0.00"), PublicEnums.wfEnumAligns.NumbersRight);
+            oRptFooter.gAddItem(StringFunctions.Format(oRecordSetTotalsActual.get_Item("SumRevenue").cValue * 100 / (oRecordSetTotalsActual.get_Item("SumTurnover").cValue), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
           else
-            oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.NumbersRight);
+            oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.NumbersRight);
         }
       }
       return oRptFooter;
@@ -291,7 +291,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       SQL = "";
       sCompValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
 
-      nPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.ReportTable);
+      nPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
       string sPeriodExpression = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1;cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
 
       switch (sCompValues)

@@ -45,7 +45,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
     }
 
 
-    public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString) {
+    public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString) {
       string
         sReturn = "";
 
@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       bool
         bPerformanceIndex;
 
-      PublicEnums.wfEnumStyles
+      wfIRptInterface.PublicEnums.wfEnumStyles
         nRevenueStyle = 0;
 
       string
@@ -69,44 +69,44 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       bPerformanceIndex = XmlFunctions.gsGetXMLText(sParams,"cboCompareMode","0") != "0";
 
       //Access to sales revenue allowed?
-      if(!Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue")) nRevenueStyle = PublicEnums.wfEnumStyles.wfxMaskSwissFormat;
+      if(!Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue")) nRevenueStyle = wfIRptInterface.PublicEnums.wfEnumStyles.wfxMaskSwissFormat;
 
       oRptHeader = new clsRptHeader();
       switch(sCompareValues) {
 	case "0":
-	  oRptHeader.gAddItem("100","Periode",PublicEnums.wfEnumAligns.wfxAlignLeft,"");
-	  oRptHeader.gAddItem("*","Bezeichnung",PublicEnums.wfEnumAligns.wfxAlignLeft,"");
-	  oRptHeader.gAddItem("100","Menge",PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
-	  oRptHeader.gAddItem("100","Umsatz",PublicEnums.wfEnumAligns.wfxAlignRight,"");
-	  oRptHeader.gAddItem("100","Roherlös",PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
+	  oRptHeader.gAddItem("100","Periode",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignLeft,"");
+	  oRptHeader.gAddItem("*","Bezeichnung",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignLeft,"");
+	  oRptHeader.gAddItem("100","Menge",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
+	  oRptHeader.gAddItem("100","Umsatz",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
+	  oRptHeader.gAddItem("100","Roherlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
 	  break;
         case "1":
-	  oRptHeader.gAddItem("70","Periode",PublicEnums.wfEnumAligns.wfxAlignLeft,"");
-	  oRptHeader.gAddItem("*","Bezeichnung",PublicEnums.wfEnumAligns.wfxAlignLeft,"");
-	  oRptHeader.gAddItem("70","Menge",PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
-	  oRptHeader.gAddItem("70","Vergl.Menge",PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
+	  oRptHeader.gAddItem("70","Periode",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignLeft,"");
+	  oRptHeader.gAddItem("*","Bezeichnung",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignLeft,"");
+	  oRptHeader.gAddItem("70","Menge",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
+	  oRptHeader.gAddItem("70","Vergl.Menge",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
 	  // The "%" columns must appear exactly when grsGetRptBody adds the Comp... fields
 	  // (cboCompareMode not "0"), or the columns and data shift apart.
-	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
-	  oRptHeader.gAddItem("70","Umsatz",PublicEnums.wfEnumAligns.wfxAlignRight,"");
-	  oRptHeader.gAddItem("70","Vergl.Umsatz",PublicEnums.wfEnumAligns.wfxAlignRight,"");
-	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",PublicEnums.wfEnumAligns.wfxAlignRight,"");
-	  oRptHeader.gAddItem("70","Roherlös",PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
-	  oRptHeader.gAddItem("70","Vergl.Erlös",PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
-	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
+	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
+	  oRptHeader.gAddItem("70","Umsatz",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
+	  oRptHeader.gAddItem("70","Vergl.Umsatz",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
+	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
+	  oRptHeader.gAddItem("70","Roherlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
+	  oRptHeader.gAddItem("70","Vergl.Erlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
+	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
 	  break;
         case "2":
-	  oRptHeader.gAddItem("70","Periode",PublicEnums.wfEnumAligns.wfxAlignLeft,"");
-	  oRptHeader.gAddItem("*","Bezeichnung",PublicEnums.wfEnumAligns.wfxAlignLeft,"");
-	  oRptHeader.gAddItem("70","Menge",PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
-	  oRptHeader.gAddItem("70","Planmenge",PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
-	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
-	  oRptHeader.gAddItem("70","Umsatz",PublicEnums.wfEnumAligns.wfxAlignRight,"");
-	  oRptHeader.gAddItem("70","Planumsatz",PublicEnums.wfEnumAligns.wfxAlignRight,"");
-	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",PublicEnums.wfEnumAligns.wfxAlignRight,"");
-	  oRptHeader.gAddItem("70","Roherlös",PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
-	  oRptHeader.gAddItem("70","Planerlös",PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
-	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
+	  oRptHeader.gAddItem("70","Periode",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignLeft,"");
+	  oRptHeader.gAddItem("*","Bezeichnung",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignLeft,"");
+	  oRptHeader.gAddItem("70","Menge",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
+	  oRptHeader.gAddItem("70","Planmenge",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
+	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
+	  oRptHeader.gAddItem("70","Umsatz",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
+	  oRptHeader.gAddItem("70","Planumsatz",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
+	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
+	  oRptHeader.gAddItem("70","Roherlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
+	  oRptHeader.gAddItem("70","Planerlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
+	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
 	  break;
       }//switch
 
@@ -129,7 +129,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       string
         sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
 
-      lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfxPageLandscape);
+      lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
       string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
       switch(sCompareValue) {
@@ -223,39 +223,39 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       }
       //Build footer
       oRptFooter = new clsRptFooter();
-      oRptFooter.gAddItem("",PublicEnums.wfEnumAligns.wfxAlignRight,"");
-      oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"),PublicEnums.wfEnumAligns.wfxAlignRight,"");
+      oRptFooter.gAddItem("",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
+      oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"),wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
 
       // The footer cells must line up with the header columns. Quantity cells are added only when
       // single quantities are enabled, and revenue cells only with the SalesRevenue permission.
       if(mbQuantity(oClientInfo)) {
-        oRptFooter.gAddItem(StringFunctions.Format(oRstTotal.get_Fields("SumQuantity").cValue,"#,##0.00"),PublicEnums.wfEnumAligns.wfxAlignRight,"");
+        oRptFooter.gAddItem(StringFunctions.Format(oRstTotal.get_Fields("SumQuantity").cValue,"#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
         if(sCompareValue != "0") {
           // oRstBudget is set only when a comparison is selected, so it may be read only inside
           // the same sCompareValue check.
-          oRptFooter.gAddItem(StringFunctions.Format(oRstBudget.get_Fields("SumQuantity").cValue,"#,##0.00"),PublicEnums.wfEnumAligns.wfxAlignRight,"");
+          oRptFooter.gAddItem(StringFunctions.Format(oRstBudget.get_Fields("SumQuantity").cValue,"#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
           //Performance Index
           if(sCompareMode != "0") {
-            oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRstTotal.get_Fields("SumQuantity").cValue, oRstBudget.get_Fields("SumQuantity").cValue, sCompareMode),"#,##0.00"),PublicEnums.wfEnumAligns.wfxAlignRight,"");
+            oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRstTotal.get_Fields("SumQuantity").cValue, oRstBudget.get_Fields("SumQuantity").cValue, sCompareMode),"#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
           }//if
         }//if
       }//if mbQuantity
 
-      oRptFooter.gAddItem(StringFunctions.Format(oRstTotal.get_Fields("SumTurnover").cValue,"#,##0.00"),PublicEnums.wfEnumAligns.wfxAlignRight,"");
+      oRptFooter.gAddItem(StringFunctions.Format(oRstTotal.get_Fields("SumTurnover").cValue,"#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
       if(sCompareValue != "0") {
-        oRptFooter.gAddItem(StringFunctions.Format(oRstBudget.get_Fields("SumTurnover").cValue,"#,##0.00"),PublicEnums.wfEnumAligns.wfxAlignRight,"");
+        oRptFooter.gAddItem(StringFunctions.Format(oRstBudget.get_Fields("SumTurnover").cValue,"#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
         //Performance Index
         if(sCompareMode != "0") {
-          oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRstTotal.get_Fields("SumTurnover").cValue, oRstBudget.get_Fields("SumTurnover").cValue, sCompareMode),"#,##0.00"),PublicEnums.wfEnumAligns.wfxAlignRight,"");
+          oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRstTotal.get_Fields("SumTurnover").cValue, oRstBudget.get_Fields("SumTurnover").cValue, sCompareMode),"#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
 	}//if
       }//if
       if(Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue")) {
-        oRptFooter.gAddItem(StringFunctions.Format(oRstTotal.get_Fields("SumRevenue").cValue,"#,##0.00"),PublicEnums.wfEnumAligns.wfxAlignRight,"");
+        oRptFooter.gAddItem(StringFunctions.Format(oRstTotal.get_Fields("SumRevenue").cValue,"#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
         if(sCompareValue != "0") {
-	  oRptFooter.gAddItem(StringFunctions.Format(oRstBudget.get_Fields("SumRevenue").cValue,"#,##0.00"),PublicEnums.wfEnumAligns.wfxAlignRight,"");
+	  oRptFooter.gAddItem(StringFunctions.Format(oRstBudget.get_Fields("SumRevenue").cValue,"#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
 	  //Performance Index
 	  if(sCompareMode != "0") {
-            oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRstTotal.get_Fields("SumRevenue").cValue, oRstBudget.get_Fields("SumRevenue").cValue, sCompareMode),"#,##0.00"),PublicEnums.wfEnumAligns.wfxAlignRight,"");
+            oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRstTotal.get_Fields("SumRevenue").cValue, oRstBudget.get_Fields("SumRevenue").cValue, sCompareMode),"#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
           }//if
         }//if
       }//if
@@ -267,7 +267,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       int
         lPageSize;
 
-      lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfxPageLandscape);
+      lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
       int lRowCount = DataMethods.glGetDBCount(oClientInfo, "tdPeriods",msGetPeriodClause(oClientInfo, sParams, false,false), "*");
 

@@ -87,7 +87,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             string sSql;
             int lPageSize =
                 wfSysMain.Settings.glGetPageSize(oClientInfo,
-                wfSysMain.PublicEnums.wfEnumPageSize.eLines);
+                wfSysMain.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
  
@@ -147,7 +147,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             int lPageSize =
                 wfSysMain.Settings.glGetPageSize(oClientInfo,
-                wfSysMain.PublicEnums.wfEnumPageSize.eLines);
+                wfSysMain.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int lTmp =
                 wfSysData.DataMethods.glGetDBCount(oClientInfo, "tdStatSalesDetail LEFT JOIN tdProducts ON  tdStatSalesDetail.ProductID=tdProducts.ProductID ", msGetClause(oClientInfo, sParams), "DISTINCT tdStatSalesDetail.ProductID");
 

@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             int lPageSize =
                 wfSysMain.Settings.glGetPageSize(oClientInfo,
-                wfSysMain.PublicEnums.wfEnumPageSize.eLines);
+                wfSysMain.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
@@ -132,7 +132,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             int lPageSize =
                 wfSysMain.Settings.glGetPageSize(oClientInfo,
-                wfSysMain.PublicEnums.wfEnumPageSize.eLines);
+                wfSysMain.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int lTmp =
                 wfSysData.DataMethods.glGetDBCount(oClientInfo, "tdStatSalesDetail LEFT JOIN tdProductGroups ON  tdStatSalesDetail.ProductGroup=tdProductGroups.ProductGroupName ", msGetClause(oClientInfo, sParams), "DISTINCT tdStatSalesDetail.ProductGroup");
 

@@ -63,7 +63,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         }
 
         //-----------------------------------------------------------------------------
-        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             return "";
         }
@@ -96,48 +96,48 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                     roHeader.gAddItem("*", "Bezeichnung");
                     // Quantity style depends on the SingleQuantities property. The footer checks
                     // the same property through mbQuantity.
-                    roItem = roHeader.goAddItem("100", "Menge", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    roItem = roHeader.goAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
                     roItem.sNumberFormat = "#,##0.####";
-                    roHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.Right);
-                    roHeader.gAddItem("100", "Roherlös", PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
+                    roHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
+                    roHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
                     break;
 
                 case "1":
                     roHeader.gAddItem("70", "Periode");
                     roHeader.gAddItem("*", "Bezeichnung");
-                    roItem = roHeader.goAddItem("70", "Menge", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    roItem = roHeader.goAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
                     roItem.sNumberFormat = "#,##0.####";
-                    roItem = roHeader.goAddItem("70", "Vergl.Menge", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    roItem = roHeader.goAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
                     roItem.sNumberFormat = "#,##0.####";
                     if (bShowPercent)
-                        roHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
-                    roHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.Right);
-                    roHeader.gAddItem("70", "Vergl.Umsatz", PublicEnums.wfEnumAligns.Right);
+                        roHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    roHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
+                    roHeader.gAddItem("70", "Vergl.Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                     if (bShowPercent)
-                        roHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.Right);
-                    roHeader.gAddItem("70", "Roherlös", PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
-                    roHeader.gAddItem("70", "Vergl.Erlös", PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
+                        roHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
+                    roHeader.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
+                    roHeader.gAddItem("70", "Vergl.Erlös", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
                     if (bShowPercent)
-                        roHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
+                        roHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
                     break;
 
                 case "2":
                     roHeader.gAddItem("70", "Periode");
                     roHeader.gAddItem("*", "Bezeichnung");
-                    roItem = roHeader.goAddItem("70", "Menge", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    roItem = roHeader.goAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
                     roItem.sNumberFormat = "#,##0.####";
-                    roItem = roHeader.goAddItem("70", "Planmenge", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    roItem = roHeader.goAddItem("70", "Planmenge", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
                     roItem.sNumberFormat = "#,##0.####";
                     if (bShowPercent)
-                        roHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
-                    roHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.Right);
-                    roHeader.gAddItem("70", "Planumsatz", PublicEnums.wfEnumAligns.Right);
+                        roHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    roHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
+                    roHeader.gAddItem("70", "Planumsatz", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                     if (bShowPercent)
-                        roHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.Right);
-                    roHeader.gAddItem("70", "Roherlös", PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
-                    roHeader.gAddItem("70", "Planerlös", PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
+                        roHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
+                    roHeader.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
+                    roHeader.gAddItem("70", "Planerlös", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
                     if (bShowPercent)
-                        roHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
+                        roHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", lRohTurnStyle);
                     break;
             }
 
@@ -161,7 +161,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
             sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");         //0=keinVergleich, 1=%, 2=Differenz in %
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeNormal);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
             switch (sCompareValues)
@@ -266,35 +266,35 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             roFooter = new clsRptFooter();
             // The first cell stays empty so that "Gesamt" sits under the description column.
-            roFooter.gAddItem("", PublicEnums.wfEnumAligns.Right);
-            roFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.Right);
+            roFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
+            roFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
             // Quantity totals are only added when SingleQuantities is not 0. Otherwise the footer
             // has fewer cells than the header has columns.
             if (mbQuantity(oClientInfo))
             {
-                roFooter.gAddItem(rsRecord.get_Fields("SumQuantity").cValue.Format("#,##0.####"), PublicEnums.wfEnumAligns.Right);
+                roFooter.gAddItem(rsRecord.get_Fields("SumQuantity").cValue.Format("#,##0.####"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                 if (sCompareValues != "0")
                 {
-                    roFooter.gAddItem(rsRecordComp.get_Fields("SumQuantity").cValue.Format("#,##0.####"), PublicEnums.wfEnumAligns.Right);
+                    roFooter.gAddItem(rsRecordComp.get_Fields("SumQuantity").cValue.Format("#,##0.####"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                     if (sCompareMode != "0")
-                        roFooter.gAddItem(mcCompare(rsRecord.get_Fields("SumQuantity").cValue, rsRecordComp.get_Fields("SumQuantity").cValue, sCompareMode).Format("#,##0.####"), PublicEnums.wfEnumAligns.Right);
+                        roFooter.gAddItem(mcCompare(rsRecord.get_Fields("SumQuantity").cValue, rsRecordComp.get_Fields("SumQuantity").cValue, sCompareMode).Format("#,##0.####"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                 }
             }
-            roFooter.gAddItem(rsRecord.get_Fields("SumTurnover").cValue.Format("#,##0.00"), PublicEnums.wfEnumAligns.Right);
+            roFooter.gAddItem(rsRecord.get_Fields("SumTurnover").cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
             if (sCompareValues != "0")
             {
-                roFooter.gAddItem(rsRecordComp.get_Fields("SumTurnover").cValue.Format("#,##0.00"), PublicEnums.wfEnumAligns.Right);
+                roFooter.gAddItem(rsRecordComp.get_Fields("SumTurnover").cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                 if (sCompareMode != "0")
-                    roFooter.gAddItem(mcCompare(rsRecord.get_Fields("SumTurnover").cValue, rsRecordComp.get_Fields("SumTurnover").cValue, sCompareMode).Format("#,##0.00"), PublicEnums.wfEnumAligns.Right);
+                    roFooter.gAddItem(mcCompare(rsRecord.get_Fields("SumTurnover").cValue, rsRecordComp.get_Fields("SumTurnover").cValue, sCompareMode).Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
             }
             if (Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
             {
-                roFooter.gAddItem(rsRecord.get_Fields("SumRevenue").cValue.Format("#,##0.00"), PublicEnums.wfEnumAligns.Right);
+                roFooter.gAddItem(rsRecord.get_Fields("SumRevenue").cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                 if (sCompareValues != "0")
                 {
-                    roFooter.gAddItem(rsRecordComp.get_Fields("SumRevenue").cValue.Format("#,##0.00"), PublicEnums.wfEnumAligns.Right);
+                    roFooter.gAddItem(rsRecordComp.get_Fields("SumRevenue").cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                     if (sCompareMode != "0")
-                        roFooter.gAddItem(mcCompare(rsRecord.get_Fields("SumRevenue").cValue, rsRecordComp.get_Fields("SumRevenue").cValue, sCompareMode).Format("#,##0.00"), PublicEnums.wfEnumAligns.Right);
+                        roFooter.gAddItem(mcCompare(rsRecord.get_Fields("SumRevenue").cValue, rsRecordComp.get_Fields("SumRevenue").cValue, sCompareMode).Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                 }
             }
 
@@ -304,7 +304,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         //-----------------------------------------------------------------------------
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.PageSizeNormal);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // Counts the period rows of the chosen year, the same rows the body pages through.
             int lRecCount = DataMethods.glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams));
             if (lRecCount > 0)

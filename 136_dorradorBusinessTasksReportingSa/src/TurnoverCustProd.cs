@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             Recordset rs;
             string Qry;
 
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.SIZE_EXTRALARGE);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
             Qry = "SELECT tdStatSalesDetail.ProductID AS EntityProducts, "
@@ -217,7 +217,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 if (StringFunctions.Left(sOrder, 10) == "SumRevenue") return 0;
             }
 
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.SIZE_EXTRALARGE);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             int lNumRecords;
             string sTables, sClause, sField;

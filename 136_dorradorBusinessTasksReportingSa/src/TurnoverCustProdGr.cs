@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			return sCaption;
 		}
 
-		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			return "";
 		}
@@ -50,22 +50,22 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
 		{
 			clsRptHeader oHeader;
-			PublicEnums.wfEnumStyles nStyle=0;
-			PublicEnums.wfEnumStyles nStylePerc=PublicEnums.wfEnumStyles.HideColumn;
+			wfIRptInterface.PublicEnums.wfEnumStyles nStyle=0;
+			wfIRptInterface.PublicEnums.wfEnumStyles nStylePerc=wfIRptInterface.PublicEnums.wfEnumStyles.HideColumn;
 			
 			if (!Permissions.gbCheckTaskPermission(oClientInfo,"SalesRevenue","")) 
 			{
-				nStyle=PublicEnums.wfEnumStyles.HideDesktop;
-				nStylePerc=PublicEnums.wfEnumStyles.HideDesktop;
+				nStyle=wfIRptInterface.PublicEnums.wfEnumStyles.HideDesktop;
+				nStylePerc=wfIRptInterface.PublicEnums.wfEnumStyles.HideDesktop;
 			}
 
 			oHeader=new clsRptHeader();
-			oHeader.gAddItem("100","Artikelgruppe",PublicEnums.wfEnumAligns.Left,"",0);
-			oHeader.gAddItem("*","Bezeichnung",PublicEnums.wfEnumAligns.Left,"",0);
-			oHeader.gAddItem("100","Menge",PublicEnums.wfEnumAligns.Right,"", mnQuantityStyle(oClientInfo));
-			oHeader.gAddItem("100","Umsatz",PublicEnums.wfEnumAligns.Right,"",0);
-			oHeader.gAddItem("100","Roherlös",PublicEnums.wfEnumAligns.Right,"",(int)nStyle);
-			oHeader.gAddItem("100","Roherlös %",PublicEnums.wfEnumAligns.Right,"", (int)nStylePerc);
+			oHeader.gAddItem("100","Artikelgruppe",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",0);
+			oHeader.gAddItem("*","Bezeichnung",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",0);
+			oHeader.gAddItem("100","Menge",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"", mnQuantityStyle(oClientInfo));
+			oHeader.gAddItem("100","Umsatz",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"",0);
+			oHeader.gAddItem("100","Roherlös",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"",(int)nStyle);
+			oHeader.gAddItem("100","Roherlös %",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"", (int)nStylePerc);
 
 			oHeader.gbTranslateDescriptions(oClientInfo,"","*");
 			return oHeader;
@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			Recordset rsContent;
 			string sSQL;
 
-			var lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.RecordsPerReportPage);
+			var lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			string sCurrencyMultiplier=msGetCurrencyMultiplier(oClientInfo,sParams);
 
@@ -121,22 +121,22 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			rsContent=DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
 
 			oResult=new clsRptFooter();
-			oResult.gAddItem("",PublicEnums.wfEnumAligns.Right,"");
-			oResult.gAddItem(Dictionary.gsTranslate(oClientInfo,"Gesamt"),PublicEnums.wfEnumAligns.Right,"");
+			oResult.gAddItem("",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
+			oResult.gAddItem(Dictionary.gsTranslate(oClientInfo,"Gesamt"),wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
 			if (mbQuantity(oClientInfo)) 
-			{oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("SumQuantity").cValue,"#,##0.00"), PublicEnums.wfEnumAligns.Right,"");}
-			oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("SumTurnover").cValue,"#,##0.00"), PublicEnums.wfEnumAligns.Right,"");
+			{oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("SumQuantity").cValue,"#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");}
+			oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("SumTurnover").cValue,"#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
 			if (Permissions.gbCheckTaskPermission(oClientInfo,"SalesRevenue",""))
 			{
-				oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("SumRevenue").cValue,"#,##0.00"), PublicEnums.wfEnumAligns.Right,"");
-				if (rsContent["SumTurnover"].cValue!=0) oResult.gAddItem(StringFunctions.Format(rsContent["SumRevenue"].cValue * 100/ rsContent["SumTurnover"].cValue,"#,##0.00"), PublicEnums.wfEnumAligns.Right,"");
-				else oResult.gAddItem("", PublicEnums.wfEnumAligns.Right,"");
+				oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("SumRevenue").cValue,"#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
+				if (rsContent["SumTurnover"].cValue!=0) oResult.gAddItem(StringFunctions.Format(rsContent["SumRevenue"].cValue * 100/ rsContent["SumTurnover"].cValue,"#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
+				else oResult.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
 			}
 			return oResult;
 		}
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			var lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.RecordsPerReportPage);
+			var lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			var lCount =
 				DataMethods.glGetDBCount(
 					oClientInfo,
@@ -223,7 +223,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		private int mnQuantityStyle(ClientInfo oClientInfo)
 		{
 			if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'",0)==0) 
-				return (int)PublicEnums.wfEnumStyles.HideDesktop;
+				return (int)wfIRptInterface.PublicEnums.wfEnumStyles.HideDesktop;
 			else return 0;
 		}
 		#endregion

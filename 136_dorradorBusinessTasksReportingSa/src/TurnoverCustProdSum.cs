@@ -152,7 +152,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             string sPeriodSum = XmlFunctions.gsGetXMLText(sParams, "cboPeriodSum", "");
 
             //default pagesize
-            lPageSize = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.PrintReport);
+            lPageSize = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
@@ -438,7 +438,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             }
 
             //default pagesize
-            lPageSize = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.PrintReport);
+            lPageSize = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             //datacount
             lDataCount = Data.DataMethods.glGetDBCount(oClientInfo,

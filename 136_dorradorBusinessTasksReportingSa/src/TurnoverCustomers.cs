@@ -1,9 +1,9 @@
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
-using dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
+using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.PublicEnums;
+using static dorrador.Sys.Main.PublicEnums;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
@@ -248,7 +248,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			string sCurrMultiplier;
 			string sComparePeriodClause;
 
-			lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfcPageSizeBodyLines);
+			lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 
 			sCompareValue = gsGetXMLText(sParams, "cboCompareValues", "0");
 			sCompareMode = gsGetXMLText(sParams, "cboCompareMode", "0");
@@ -578,7 +578,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			}
 
 			sCompareValue = gsGetXMLText(sParams, "cboCompareValues", "0");
-			lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfcPageSizeBodyLines);
+			lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 			sComparePeriodClause = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1;" +
 				"cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
 

@@ -50,9 +50,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         /// <summary>
         /// returns additional caption of group
         /// </summary>
-        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfGroupHeaderRows)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // Group values are period numbers from the RptGroup column.
                 int iPeriod = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
@@ -95,35 +95,35 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 case "0":
                     // The column order here must match the field order of the body query for the
                     // same comparison value.
-                    oRptHeader.gAddItem("80", "Datum", PublicEnums.wfEnumAligns.wfAlign_Left);
-                    oRptHeader.gAddItem("100", sValues, PublicEnums.wfEnumAligns.wfAlign_Right);
-                    oRptHeader.gAddItem("100", "Periode kumuliert", PublicEnums.wfEnumAligns.wfAlign_Right);
-                    oRptHeader.gAddItem("100", "Jahr kumuliert", PublicEnums.wfEnumAligns.wfAlign_Right);
+                    oRptHeader.gAddItem("80", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Left);
+                    oRptHeader.gAddItem("100", sValues, wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
+                    oRptHeader.gAddItem("100", "Periode kumuliert", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
+                    oRptHeader.gAddItem("100", "Jahr kumuliert", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
 
                     break;
                 case "1":
-                    oRptHeader.gAddItem("80", "Datum", PublicEnums.wfEnumAligns.wfAlign_Left);
-                    oRptHeader.gAddItem("80", sValues, PublicEnums.wfEnumAligns.wfAlign_Right);
-                    oRptHeader.gAddItem("100", "Periode kumuliert", PublicEnums.wfEnumAligns.wfAlign_Right);
-                    oRptHeader.gAddItem("100", "Periode Vorjahr", PublicEnums.wfEnumAligns.wfAlign_Right);
+                    oRptHeader.gAddItem("80", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Left);
+                    oRptHeader.gAddItem("80", sValues, wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
+                    oRptHeader.gAddItem("100", "Periode kumuliert", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
+                    oRptHeader.gAddItem("100", "Periode Vorjahr", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
                     if (bPercent)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfAlign_Right);
-                    oRptHeader.gAddItem("100", "Jahr kumuliert", PublicEnums.wfEnumAligns.wfAlign_Right);
-                    oRptHeader.gAddItem("100", "Vorjahr", PublicEnums.wfEnumAligns.wfAlign_Right);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
+                    oRptHeader.gAddItem("100", "Jahr kumuliert", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
+                    oRptHeader.gAddItem("100", "Vorjahr", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
                     if (bPercent)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfAlign_Right);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
                     break;
                 case "2":
-                    oRptHeader.gAddItem("80", "Datum", PublicEnums.wfEnumAligns.wfAlign_Left);
-                    oRptHeader.gAddItem("80", sValues, PublicEnums.wfEnumAligns.wfAlign_Right);
-                    oRptHeader.gAddItem("100", "Periode kumuliert", PublicEnums.wfEnumAligns.wfAlign_Right);
-                    oRptHeader.gAddItem("100", "Periode Plan", PublicEnums.wfEnumAligns.wfAlign_Right);
+                    oRptHeader.gAddItem("80", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Left);
+                    oRptHeader.gAddItem("80", sValues, wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
+                    oRptHeader.gAddItem("100", "Periode kumuliert", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
+                    oRptHeader.gAddItem("100", "Periode Plan", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
                     if (bPercent)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfAlign_Right);
-                    oRptHeader.gAddItem("100", "Jahr kumuliert", PublicEnums.wfEnumAligns.wfAlign_Right);
-                    oRptHeader.gAddItem("100", "Jahr Plan", PublicEnums.wfEnumAligns.wfAlign_Right);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
+                    oRptHeader.gAddItem("100", "Jahr kumuliert", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
+                    oRptHeader.gAddItem("100", "Jahr Plan", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
                     if (bPercent)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfAlign_Right);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlign_Right);
                     break;
             }
             oRptHeader.gbTranslateDescriptions(oClientInfo);

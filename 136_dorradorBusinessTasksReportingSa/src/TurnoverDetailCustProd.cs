@@ -121,7 +121,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             Recordset rsRptBody;
 
             // Satzanzahl pro Seite
-            lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfcPageSizeList);
+            lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 
             // Current factor conversion currency (for SUM)
             sCurrentMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
@@ -230,7 +230,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             int lRecordCount = 0;
             Recordset rsRptBody;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfcPageSizeList);
+            lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 
             rsRptBody = DataMethods.grsGetDBRecordset(oClientInfo, "tdStatSalesDetail.CustomerID", msGetTables(oClientInfo,sParams ), msGetClause(oClientInfo, sParams), 
                 "tdStatSalesDetail.CustomerID, tdStatSalesDetail.ProductID", "", wfEnumDataSources.wfDataSourceData);

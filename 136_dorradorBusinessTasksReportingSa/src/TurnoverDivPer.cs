@@ -1,9 +1,9 @@
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
-using dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
+using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.PublicEnums;
+using static dorrador.Sys.Main.PublicEnums;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
@@ -123,7 +123,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			int lPageSize;
 			string sComparePeriods = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
 			string sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
-			lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfcPageInternal);
+			lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 			var sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 			switch (sComparePeriods)
 			{
@@ -234,7 +234,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		}
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfcPageInternal);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 			// The row count uses the same period clause as the body, so the page count matches the
 			// rows returned.
 			int lRecCount = DataMethods.glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams, false, false), "*", wfEnumDataSources.wfDataSourceData);

@@ -56,7 +56,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             return sCaption;
         }
 
-        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             return "";
         }
@@ -65,56 +65,56 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         {
             clsRptHeader oRptHeader;
             bool bCompareAmount;
-            PublicEnums.wfEnumStyles nNegativeStyle = PublicEnums.wfEnumStyles.EntriesNegative;
+            wfIRptInterface.PublicEnums.wfEnumStyles nNegativeStyle = wfIRptInterface.PublicEnums.wfEnumStyles.EntriesNegative;
 
             bCompareAmount = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
             if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-                nNegativeStyle = PublicEnums.wfEnumStyles.Invisible;
+                nNegativeStyle = wfIRptInterface.PublicEnums.wfEnumStyles.Invisible;
 
             oRptHeader = new clsRptHeader();
 
             switch (XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0"))
             {
                 case "1":
-                    oRptHeader.gAddItem("70", "Betriebsst.", PublicEnums.wfEnumAligns.Left);
-                    oRptHeader.gAddItem("*", "Beschreibung", PublicEnums.wfEnumAligns.Left);
-                    oRptHeader.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
-                    oRptHeader.gAddItem("70", "Vergl.Menge", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("70", "Betriebsst.", wfIRptInterface.PublicEnums.wfEnumAligns.Left);
+                    oRptHeader.gAddItem("*", "Beschreibung", wfIRptInterface.PublicEnums.wfEnumAligns.Left);
+                    oRptHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
                     if (bCompareAmount)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
-                    oRptHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.Right);
-                    oRptHeader.gAddItem("70", "Vergl.Umsatz", PublicEnums.wfEnumAligns.Right);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
+                    oRptHeader.gAddItem("70", "Vergl.Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                     if (bCompareAmount)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.Right);
-                    oRptHeader.gAddItem("70", "Roherlös", PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
-                    oRptHeader.gAddItem("70", "Vergl.Erlös", PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
+                    oRptHeader.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
+                    oRptHeader.gAddItem("70", "Vergl.Erlös", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
                     if (bCompareAmount)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
                     break;
 
                 case "2":
-                    oRptHeader.gAddItem("70", "Betriebsst.", PublicEnums.wfEnumAligns.Left);
-                    oRptHeader.gAddItem("*", "Beschreibung", PublicEnums.wfEnumAligns.Left);
-                    oRptHeader.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
-                    oRptHeader.gAddItem("70", "Planmenge", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("70", "Betriebsst.", wfIRptInterface.PublicEnums.wfEnumAligns.Left);
+                    oRptHeader.gAddItem("*", "Beschreibung", wfIRptInterface.PublicEnums.wfEnumAligns.Left);
+                    oRptHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("70", "Planmenge", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
                     if (bCompareAmount)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
-                    oRptHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.Right);
-                    oRptHeader.gAddItem("70", "Planumsatz", PublicEnums.wfEnumAligns.Right);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
+                    oRptHeader.gAddItem("70", "Planumsatz", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                     if (bCompareAmount)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.Right);
-                    oRptHeader.gAddItem("70", "Roherlös", PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
-                    oRptHeader.gAddItem("70", "Planerlös", PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
+                    oRptHeader.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
+                    oRptHeader.gAddItem("70", "Planerlös", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
                     if (bCompareAmount)
-                        oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
+                        oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
                     break;
 
                 case "0":
-                    oRptHeader.gAddItem("100", "Betriebsstätte", PublicEnums.wfEnumAligns.Left);
-                    oRptHeader.gAddItem("*", "Beschreibung", PublicEnums.wfEnumAligns.Left);
-                    oRptHeader.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
-                    oRptHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.Right);
-                    oRptHeader.gAddItem("100", "Roherlös", PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
+                    oRptHeader.gAddItem("100", "Betriebsstätte", wfIRptInterface.PublicEnums.wfEnumAligns.Left);
+                    oRptHeader.gAddItem("*", "Beschreibung", wfIRptInterface.PublicEnums.wfEnumAligns.Left);
+                    oRptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", mnQuantityStyle(oClientInfo));
+                    oRptHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.Right);
+                    oRptHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nNegativeStyle);
                     break;
             }
             oRptHeader.gbTranslateDescriptions(oClientInfo,"", "*");
@@ -130,7 +130,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             string sClause = "";
             string sOrder;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.Default);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
             sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "DivisionID");
@@ -263,34 +263,34 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             }
 
             oRptFooter = new clsRptFooter();
-            oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.Right, "");
-            oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.Right);
+            oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.Right, "");
+            oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
             if (mbQuantity(oClientInfo))
             {
-                oRptFooter.gAddItem(StringFunctions.Format(rsDBRecordset.get_Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.Right);
+                oRptFooter.gAddItem(StringFunctions.Format(rsDBRecordset.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                 if (sCompareValues != "0")
                 {
-                    oRptFooter.gAddItem(StringFunctions.Format(rsDBRecordsetComp.get_Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.Right);
+                    oRptFooter.gAddItem(StringFunctions.Format(rsDBRecordsetComp.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                     if (sCompareMode != "0")
-                        oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsDBRecordset.get_Fields("SumQuantity").cValue, rsDBRecordsetComp.get_Fields("SumQuantity").cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.Right);
+                        oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsDBRecordset.get_Fields("SumQuantity").cValue, rsDBRecordsetComp.get_Fields("SumQuantity").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                 }
             }
-            oRptFooter.gAddItem(StringFunctions.Format(rsDBRecordset.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.Right);
+            oRptFooter.gAddItem(StringFunctions.Format(rsDBRecordset.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
             if (sCompareValues != "0")
             {
-                oRptFooter.gAddItem(StringFunctions.Format(rsDBRecordsetComp.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.Right);
+                oRptFooter.gAddItem(StringFunctions.Format(rsDBRecordsetComp.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                 if (sCompareMode != "0")
-                    oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsDBRecordset.get_Fields("SumTurnover").cValue, rsDBRecordsetComp.get_Fields("SumTurnover").cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.Right);
+                    oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsDBRecordset.get_Fields("SumTurnover").cValue, rsDBRecordsetComp.get_Fields("SumTurnover").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
             }
 
             if (Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                oRptFooter.gAddItem(StringFunctions.Format(rsDBRecordset.get_Fields("SumRevenue").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.Right);
+                oRptFooter.gAddItem(StringFunctions.Format(rsDBRecordset.get_Fields("SumRevenue").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                 if (sCompareValues != "0")
                 {
-                    oRptFooter.gAddItem(StringFunctions.Format(rsDBRecordsetComp.get_Fields("SumRevenue").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.Right);
+                    oRptFooter.gAddItem(StringFunctions.Format(rsDBRecordsetComp.get_Fields("SumRevenue").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                     if (sCompareMode != "0")
-                        oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsDBRecordset.get_Fields("SumRevenue").cValue, rsDBRecordsetComp.get_Fields("SumRevenue").cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.Right);
+                        oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsDBRecordset.get_Fields("SumRevenue").cValue, rsDBRecordsetComp.get_Fields("SumRevenue").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                 }
             }
             
@@ -305,7 +305,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             string sDBClause = "";
             string sCompareValues;
             sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
-            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.Default);
+            lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             string sClauseMapping;
             sClauseMapping = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1;cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
@@ -429,9 +429,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         private int mnQuantityStyle(ClientInfo oClientInfo)
         {
             if (Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == 0)
-                return (int)PublicEnums.wfEnumStyles.Invisible;
+                return (int)wfIRptInterface.PublicEnums.wfEnumStyles.Invisible;
             else
-                return (int)PublicEnums.wfEnumStyles.EntriesNegative;
+                return (int)wfIRptInterface.PublicEnums.wfEnumStyles.EntriesNegative;
         }
     }
 }

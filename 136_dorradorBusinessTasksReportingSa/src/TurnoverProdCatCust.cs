@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		{
 			dorrador.Sys.Data.Recordset functionReturnValue = null;
 			string sSQLSelect = null;
-			int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wcPageSizeA4Portrait);
+			int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sCurrencyMulitplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 			
 			sSQLSelect = "SELECT tdStatSalesDetail.CustomerID AS EntityCustomers," + 
@@ -145,7 +145,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			}
 			
 			//Seitenumbruch falls max. Zeilenzahl pro Seite überschritten
-			lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wcPageSizeA4Portrait);
+			lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			lRecCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdStatSalesDetail" +
 					" LEFT JOIN tdCustomers ON " +
 					"  tdStatSalesDetail.CustomerID=tdCustomers.CustomerID " +

@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		/// A message is returned only when no catalog is chosen, and glGetRptPageCount returns 0
 		/// pages in the same case.
 		/// </summary>
-		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			int lCatalogID;
 			
@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		{
 			clsRptHeader oHeader;
 			bool bCompareMode;
-			PublicEnums.wfEnumStyles nRevenueStyle = 0;
+			wfIRptInterface.PublicEnums.wfEnumStyles nRevenueStyle = 0;
 			
 			
 			// The "%" columns depend on cboCompareMode, the same key grsGetRptBody uses to add the
@@ -85,33 +85,33 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			// Revenue columns stay in the layout but are styled invisible, so column positions are
 			// unchanged.
 			if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
-				nRevenueStyle = PublicEnums.wfEnumStyles.rptIsInvisble;
+				nRevenueStyle = wfIRptInterface.PublicEnums.wfEnumStyles.rptIsInvisble;
 			
 			oHeader = new clsRptHeader();
 			switch (XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0"))
 			{
 				case "0":
-					oHeader.gAddItem("100", "Periode", PublicEnums.wfEnumAligns.rptLeft);
-					oHeader.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.rptLeft);
-					oHeader.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.rptRight, "",mnQuantityStyle(oClientInfo));
-					oHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.rptRight);
-					oHeader.gAddItem("100", "Roherlös", PublicEnums.wfEnumAligns.rptRight, "", (int)nRevenueStyle);
+					oHeader.gAddItem("100", "Periode", wfIRptInterface.PublicEnums.wfEnumAligns.rptLeft);
+					oHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.rptLeft);
+					oHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.rptRight, "",mnQuantityStyle(oClientInfo));
+					oHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
+					oHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.rptRight, "", (int)nRevenueStyle);
 					break;
 				case "1":
-					oHeader.gAddItem("70", "Periode", PublicEnums.wfEnumAligns.rptLeft);
-					oHeader.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.rptLeft);
-					oHeader.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.rptRight, "",mnQuantityStyle(oClientInfo));
-					oHeader.gAddItem("70", "Vergl.Menge", PublicEnums.wfEnumAligns.rptRight, "",mnQuantityStyle(oClientInfo));
+					oHeader.gAddItem("70", "Periode", wfIRptInterface.PublicEnums.wfEnumAligns.rptLeft);
+					oHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.rptLeft);
+					oHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.rptRight, "",mnQuantityStyle(oClientInfo));
+					oHeader.gAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.rptRight, "",mnQuantityStyle(oClientInfo));
 					if (bCompareMode)
-						oHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.rptRight, "",mnQuantityStyle(oClientInfo));
-					oHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.rptRight);
-					oHeader.gAddItem("70", "Vergl.Umsatz", PublicEnums.wfEnumAligns.rptRight);
+						oHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.rptRight, "",mnQuantityStyle(oClientInfo));
+					oHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
+					oHeader.gAddItem("70", "Vergl.Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
 					if (bCompareMode)
-						oHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.rptRight);
-					oHeader.gAddItem("70", "Roherlös", PublicEnums.wfEnumAligns.rptRight, "", (int)nRevenueStyle);
-					oHeader.gAddItem("70", "Vergl.Erlös", PublicEnums.wfEnumAligns.rptRight, "", (int)nRevenueStyle);
+						oHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
+					oHeader.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.rptRight, "", (int)nRevenueStyle);
+					oHeader.gAddItem("70", "Vergl.Erlös", wfIRptInterface.PublicEnums.wfEnumAligns.rptRight, "", (int)nRevenueStyle);
 					if (bCompareMode)
-						oHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.rptRight, "", (int)nRevenueStyle);
+						oHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.rptRight, "", (int)nRevenueStyle);
 					break;
 			}
 			oHeader.gbTranslateDescriptions(oClientInfo);
@@ -135,7 +135,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			
 			lCompareValues = (short)DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0"));
 			sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
-			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.rptBody);
+			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 			switch (lCompareValues)
@@ -246,42 +246,42 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			}
 			
 			oFooter = new clsRptFooter();
-			oFooter.gAddItem("", PublicEnums.wfEnumAligns.rptRight);
-			oFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.rptRight);
+			oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
+			oFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
 			// Quantity items are left out when the SingleQuantities property is 0. This matches
 			// mnQuantityStyle, so the footer keeps no cells for the hidden quantity columns.
 			if (mbQuantity(oClientInfo))
 			{
-				oFooter.gAddItem(StringFunctions.Format(rsFooter.get_Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.rptRight);
+				oFooter.gAddItem(StringFunctions.Format(rsFooter.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
 				if (sCompareValues != "0")
 				{
-					oFooter.gAddItem(StringFunctions.Format(rsFooterComp.get_Fields("SumQuantity").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.rptRight);
+					oFooter.gAddItem(StringFunctions.Format(rsFooterComp.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
 					if (sCompareMode != "0")
 						oFooter.gAddItem(StringFunctions.Format(mcCompare(rsFooter.get_Fields("SumQuantity").cValue,
 						                                                 rsFooterComp.get_Fields("SumQuantity").cValue,
-						                                                 sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.rptRight);
+						                                                 sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
 				}
 			}
-			oFooter.gAddItem(StringFunctions.Format(rsFooter.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.rptRight);
+			oFooter.gAddItem(StringFunctions.Format(rsFooter.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
 			if (sCompareValues != "0")
 			{
-				oFooter.gAddItem(StringFunctions.Format(rsFooterComp.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.rptRight);
+				oFooter.gAddItem(StringFunctions.Format(rsFooterComp.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
 				if (sCompareMode != "0")
 					oFooter.gAddItem(StringFunctions.Format(mcCompare(rsFooter.get_Fields("SumTurnover").cValue,
 					                                                 rsFooterComp.get_Fields("SumTurnover").cValue,
-					                                                 sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.rptRight);
+					                                                 sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
 			}
 			// Revenue cells are added only with the SalesRevenue permission, as in goGetRptHeader.
 			if (Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
 			{
-				oFooter.gAddItem(StringFunctions.Format(rsFooter.get_Fields("SumRevenue").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.rptRight);
+				oFooter.gAddItem(StringFunctions.Format(rsFooter.get_Fields("SumRevenue").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
 				if (sCompareValues != "0")
 				{
-					oFooter.gAddItem(StringFunctions.Format(rsFooterComp.get_Fields("SumRevenue").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.rptRight);
+					oFooter.gAddItem(StringFunctions.Format(rsFooterComp.get_Fields("SumRevenue").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
 					if (sCompareMode != "0")
 						oFooter.gAddItem(StringFunctions.Format(mcCompare(rsFooter.get_Fields("SumRevenue").cValue,
 						                                                 rsFooterComp.get_Fields("SumRevenue").cValue,
-						                                                 sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.rptRight);
+						                                                 sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.rptRight);
 				}
 			}
 			return oFooter;
@@ -304,7 +304,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			if (lCatalogID == 0)
 				return 0;
 			
-			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.rptBody);
+			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			lRecordCnt = DataMethods.glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams, false, false), "*");
 			
 			if(lRecordCnt >0 )
@@ -482,7 +482,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		private int mnQuantityStyle(ClientInfo oClientInfo)
 		{
 			if(DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0) == 0)
-				return(((int)PublicEnums.wfEnumStyles.rptIsInvisble));
+				return(((int)wfIRptInterface.PublicEnums.wfEnumStyles.rptIsInvisble));
 			else
 				return 0;
 		}

@@ -41,7 +41,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			return sCaption;
 		}
 
-		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			string sSortType;
 			sSortType=XmlFunctions.gsGetXMLText(sParams,"cboOrder","");
@@ -57,24 +57,24 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
 		{
 			clsRptHeader oHeader;
-			PublicEnums.wfEnumStyles nStyle=0;
+			wfIRptInterface.PublicEnums.wfEnumStyles nStyle=0;
 			
 			if (!Permissions.gbCheckTaskPermission(oClientInfo,"SalesRevenue","")) 
-				nStyle=PublicEnums.wfEnumStyles.HideDesktop;
+				nStyle=wfIRptInterface.PublicEnums.wfEnumStyles.HideDesktop;
 
 			oHeader=new clsRptHeader();
-			oHeader.gAddItem("100","Kundennummer",PublicEnums.wfEnumAligns.Left,"",0);
-			oHeader.gAddItem("*","Kurzbezeichnung",PublicEnums.wfEnumAligns.Left,"",0);
-			oHeader.gAddItem("100","Name",PublicEnums.wfEnumAligns.Left,"",(int)PublicEnums.wfEnumStyles.HideColumn);
-			oHeader.gAddItem("150","Straße",PublicEnums.wfEnumAligns.Left,"",(int)PublicEnums.wfEnumStyles.HideColumn);
-			oHeader.gAddItem("50","Land",PublicEnums.wfEnumAligns.Left,"",(int)PublicEnums.wfEnumStyles.HideColumn);
-			oHeader.gAddItem("50","PLZ",PublicEnums.wfEnumAligns.Left,"",(int)PublicEnums.wfEnumStyles.HideColumn);
-			oHeader.gAddItem("100","Ort",PublicEnums.wfEnumAligns.Left,"",(int)PublicEnums.wfEnumStyles.HideColumn);
-			oHeader.gAddItem("150","Kunden-Vertreter",PublicEnums.wfEnumAligns.Left,"",(int)PublicEnums.wfEnumStyles.HideColumn);
-			oHeader.gAddItem("100","Menge",PublicEnums.wfEnumAligns.Right,"",(int)PublicEnums.wfEnumStyles.NoSummaries);
-			oHeader.gAddItem("100","Umsatz",PublicEnums.wfEnumAligns.Right,"",0);
-			oHeader.gAddItem("100","Roherlös",PublicEnums.wfEnumAligns.Right,"",(int)nStyle);
-			oHeader.gAddItem("100","Roherlös %",PublicEnums.wfEnumAligns.Right,"", (int)nStyle|(int)PublicEnums.wfEnumStyles.HideColumn);
+			oHeader.gAddItem("100","Kundennummer",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",0);
+			oHeader.gAddItem("*","Kurzbezeichnung",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",0);
+			oHeader.gAddItem("100","Name",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",(int)wfIRptInterface.PublicEnums.wfEnumStyles.HideColumn);
+			oHeader.gAddItem("150","Straße",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",(int)wfIRptInterface.PublicEnums.wfEnumStyles.HideColumn);
+			oHeader.gAddItem("50","Land",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",(int)wfIRptInterface.PublicEnums.wfEnumStyles.HideColumn);
+			oHeader.gAddItem("50","PLZ",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",(int)wfIRptInterface.PublicEnums.wfEnumStyles.HideColumn);
+			oHeader.gAddItem("100","Ort",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",(int)wfIRptInterface.PublicEnums.wfEnumStyles.HideColumn);
+			oHeader.gAddItem("150","Kunden-Vertreter",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",(int)wfIRptInterface.PublicEnums.wfEnumStyles.HideColumn);
+			oHeader.gAddItem("100","Menge",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"",(int)wfIRptInterface.PublicEnums.wfEnumStyles.NoSummaries);
+			oHeader.gAddItem("100","Umsatz",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"",0);
+			oHeader.gAddItem("100","Roherlös",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"",(int)nStyle);
+			oHeader.gAddItem("100","Roherlös %",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"", (int)nStyle|(int)wfIRptInterface.PublicEnums.wfEnumStyles.HideColumn);
 			
 			oHeader.gbTranslateDescriptions(oClientInfo,"","*");
 			return oHeader;
@@ -85,7 +85,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			Recordset rsContent;
 			string sSQL;
 
-			var lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.RecordsPerReportPage);
+			var lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			string sCurrencyMultiplier=msGetCurrencyMultiplier(oClientInfo,sParams);
 
@@ -135,20 +135,20 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			rsContent=DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
 
 			oResult=new clsRptFooter();
-			oResult.gAddItem("",PublicEnums.wfEnumAligns.Right,"");
-			oResult.gAddItem(Dictionary.gsTranslate(oClientInfo,"Gesamt"),PublicEnums.wfEnumAligns.Right,"");
-			oResult.gAddItem("",PublicEnums.wfEnumAligns.Right,"");
-			oResult.gAddItem("",PublicEnums.wfEnumAligns.Right,"");
-			oResult.gAddItem("",PublicEnums.wfEnumAligns.Right,"");
-			oResult.gAddItem("",PublicEnums.wfEnumAligns.Right,"");
-			oResult.gAddItem("",PublicEnums.wfEnumAligns.Right,"");
-			oResult.gAddItem("",PublicEnums.wfEnumAligns.Right,"");
-			oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("SumQuantity").cValue,"#,##0.####"), PublicEnums.wfEnumAligns.Right,"");
-			oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("SumTurnover").cValue,"#,##0.00"), PublicEnums.wfEnumAligns.Right,"");
+			oResult.gAddItem("",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
+			oResult.gAddItem(Dictionary.gsTranslate(oClientInfo,"Gesamt"),wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
+			oResult.gAddItem("",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
+			oResult.gAddItem("",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
+			oResult.gAddItem("",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
+			oResult.gAddItem("",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
+			oResult.gAddItem("",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
+			oResult.gAddItem("",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
+			oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("SumQuantity").cValue,"#,##0.####"), wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
+			oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("SumTurnover").cValue,"#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
 			if (Permissions.gbCheckTaskPermission(oClientInfo,"SalesRevenue",""))
 			{
-				oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("SumRevenue").cValue,"#,##0.00"), PublicEnums.wfEnumAligns.Right,"");
-				oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("RevenuePercent").cValue,"#,##0.00"), PublicEnums.wfEnumAligns.Right,"");
+				oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("SumRevenue").cValue,"#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
+				oResult.gAddItem(StringFunctions.Format(rsContent.get_Fields("RevenuePercent").cValue,"#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.Right,"");
 			}
 
 			return oResult;
@@ -163,7 +163,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 					return 0;
 			}
 
-			var lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.RecordsPerReportPage);
+			var lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			var lCount = DataMethods.glGetDBCount(oClientInfo, 
 				" tdStatSalesDetail " +   
 				"LEFT JOIN tdCustomers ON "+

@@ -41,7 +41,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			return sReturn;
 		}
 
-		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			DynamicObject dynFunctionInfo = new DynamicObject();
 			dynFunctionInfo.set_Prop("Params", (object)sParams);
@@ -56,8 +56,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		{
 			wfIRptInterface.clsRptHeader oHeader;
 			bool bCompareMode;
-			PublicEnums.wfEnumStyles mnTurnoverStyle = PublicEnums.wfEnumStyles.weDefault;
-			PublicEnums.wfEnumStyles mnRevenueStyle = PublicEnums.wfEnumStyles.weRev;
+			wfIRptInterface.PublicEnums.wfEnumStyles mnTurnoverStyle = wfIRptInterface.PublicEnums.wfEnumStyles.weDefault;
+			wfIRptInterface.PublicEnums.wfEnumStyles mnRevenueStyle = wfIRptInterface.PublicEnums.wfEnumStyles.weRev;
 
 			bCompareMode = Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
 			if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", "") == false)
@@ -123,7 +123,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			int lPageSize;
 			string sCompareValues, sCompareMode;
 			string sQry = "";
-			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.weSmall);
+			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			sCompareValues = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
 			sCompareMode = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
@@ -304,7 +304,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			int lCount;
 			string sQry = "";
 			string sCompareValues = Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
-			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.weSmall);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sCondition = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1;cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
 			switch (sCompareValues)
 			{

@@ -85,7 +85,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             // aktuelle Anzahl an Records je Seite holen
 
-            lPageSize = wfSetting.glGetPageSize(oClientInfo, wfIn_Kernel.wfEnumPageSize.ciPageSizeRecordsetPage);
+            lPageSize = wfSetting.glGetPageSize(oClientInfo, wfIn_Kernel.wfEnumPageSize.wfPageSizeReporting);
 
             // Währung
             sCurrMult = msGetCurrencyMultiplier(oClientInfo, sParams);
@@ -162,7 +162,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             int lPageSize;
             int lRecords;
 
-            lPageSize = wfSetting.glGetPageSize(oClientInfo, wfIn_Kernel.wfEnumPageSize.ciPageSizeRecordsetPage);
+            lPageSize = wfSetting.glGetPageSize(oClientInfo, wfIn_Kernel.wfEnumPageSize.wfPageSizeReporting);
 
 
             lRecords = wfMethods.glGetDBCount(oClientInfo,

@@ -37,23 +37,23 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             return sCaption;
         }
 
-        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             return "";
         }
 
         public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
         {
-            PublicEnums.wfEnumStyles nRevenueStyle=PublicEnums.wfEnumStyles.unformatted;
+            wfIRptInterface.PublicEnums.wfEnumStyles nRevenueStyle=wfIRptInterface.PublicEnums.wfEnumStyles.unformatted;
             clsRptHeader goHeader;
             if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
-                nRevenueStyle=PublicEnums.wfEnumStyles.invisible;
+                nRevenueStyle=wfIRptInterface.PublicEnums.wfEnumStyles.invisible;
             goHeader=new clsRptHeader();
-            goHeader.gAddItem("100","Kundengruppe",PublicEnums.wfEnumAligns.left);
-            goHeader.gAddItem("*","Bezeichnung",PublicEnums.wfEnumAligns.left);
-            goHeader.gAddItem("100","Menge",PublicEnums.wfEnumAligns.right,"", mnQuantityStyle(oClientInfo));
-            goHeader.gAddItem("100","Umsatz",PublicEnums.wfEnumAligns.right);
-            goHeader.gAddItem("100","Roherlös",PublicEnums.wfEnumAligns.right,"", (int)nRevenueStyle);
+            goHeader.gAddItem("100","Kundengruppe",wfIRptInterface.PublicEnums.wfEnumAligns.left);
+            goHeader.gAddItem("*","Bezeichnung",wfIRptInterface.PublicEnums.wfEnumAligns.left);
+            goHeader.gAddItem("100","Menge",wfIRptInterface.PublicEnums.wfEnumAligns.right,"", mnQuantityStyle(oClientInfo));
+            goHeader.gAddItem("100","Umsatz",wfIRptInterface.PublicEnums.wfEnumAligns.right);
+            goHeader.gAddItem("100","Roherlös",wfIRptInterface.PublicEnums.wfEnumAligns.right,"", (int)nRevenueStyle);
             goHeader.gbTranslateDescriptions(oClientInfo, "","*");
             return goHeader;
         }
@@ -63,7 +63,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             Recordset goBody;
             string sSqlQuery;
 
-            int lPageSize=Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.Normal);
+            int lPageSize=Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sCurrencyMultiplier=msGetCurrencyMultiplier(oClientInfo, sParams);
 
             sSqlQuery="SELECT tdStatSalesDetail.CustomerGroup AS EntityCustomerGroups, " 
@@ -101,13 +101,13 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                       +msGetClause(oClientInfo, sParams);
             goTotals=DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSqlQuery);
             goFooter=new clsRptFooter();
-            goFooter.gAddItem("",PublicEnums.wfEnumAligns.right,"");
-            goFooter.gAddItem(Dictionary.gsTranslate(oClientInfo,"Gesamt"),PublicEnums.wfEnumAligns.right,"");
+            goFooter.gAddItem("",wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
+            goFooter.gAddItem(Dictionary.gsTranslate(oClientInfo,"Gesamt"),wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
             if (mbQuantity(oClientInfo))
-                  goFooter.gAddItem(goTotals.get_Fields("SumQuantity").cValue.ToString("#,##0.00"),PublicEnums.wfEnumAligns.right,"");
-            goFooter.gAddItem(goTotals.get_Fields("SumTurnover").cValue.ToString("#,##0.00"),PublicEnums.wfEnumAligns.right,"");
+                  goFooter.gAddItem(goTotals.get_Fields("SumQuantity").cValue.ToString("#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
+            goFooter.gAddItem(goTotals.get_Fields("SumTurnover").cValue.ToString("#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
             if (Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
-                  goFooter.gAddItem(goTotals.get_Fields("SumRevenue").cValue.ToString("#,##0.00"),PublicEnums.wfEnumAligns.right,"");
+                  goFooter.gAddItem(goTotals.get_Fields("SumRevenue").cValue.ToString("#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
             return goFooter;
         }
 
@@ -116,7 +116,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             int lPageSize;
             int lRecCount;
 
-            lPageSize=Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.Normal);
+            lPageSize=Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             lRecCount=DataMethods.glGetDBCount(oClientInfo, 
                                  "tdStatSalesDetail "
@@ -222,9 +222,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             
             if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue","tdGeneralProperties", 
                             "PropertyName='SingleQuantities'") ==0)
-                return (int)PublicEnums.wfEnumStyles.invisible;
+                return (int)wfIRptInterface.PublicEnums.wfEnumStyles.invisible;
             else
-                return (int)PublicEnums.wfEnumStyles.unformatted;      
+                return (int)wfIRptInterface.PublicEnums.wfEnumStyles.unformatted;      
         }
     }
 }

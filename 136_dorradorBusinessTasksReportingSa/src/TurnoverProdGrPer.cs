@@ -194,7 +194,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             int lPageSize;
             string compareValuesMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
             string compareRiseMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
-			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.pgsLargePage);
+			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			
             string currencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
@@ -352,7 +352,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         #region IRptInterface GetPageCount
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.pgsLargePage);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // The page count uses the same period clause as the body, so both see the same number
             // of periods. Example: 13 rows at page size 10 gives 2 pages.
             int lRecCount = DataMethods.glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams, false, false), "*");

@@ -69,7 +69,7 @@ public class TurnoverProdPer : IRptInterface
 		return sCaption;
 	}
 
-	public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+	public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 	{
 		return "";
 	}
@@ -82,14 +82,14 @@ public class TurnoverProdPer : IRptInterface
 	{
 		clsRptHeader oObjR;
 		bool bShowDeviation;
-		PublicEnums.wfEnumStyles nStyleRevenue = PublicEnums.wfEnumStyles.cfmStRight;
+		wfIRptInterface.PublicEnums.wfEnumStyles nStyleRevenue = wfIRptInterface.PublicEnums.wfEnumStyles.cfmStRight;
 
 		// The "%" columns are only added when cboCompareMode is not "0". The body adds its Comp
 		// fields under the same condition.
 		bShowDeviation = (XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0");
 
 		if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
-			nStyleRevenue = PublicEnums.wfEnumStyles.cfmStHidden;
+			nStyleRevenue = wfIRptInterface.PublicEnums.wfEnumStyles.cfmStHidden;
 
 		oObjR = new clsRptHeader();
 
@@ -98,50 +98,50 @@ public class TurnoverProdPer : IRptInterface
 			case "0":
 				// The "*" width is the flexible column. Widths are narrower in the compare layouts
 				// to fit the extra columns.
-				oObjR.gAddItem("100", "Periode", PublicEnums.wfEnumAligns.cfmAlignLeft);
-				oObjR.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.cfmAlignLeft);
-				oObjR.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.cfmAlignRight, "", PublicEnums.wfEnumStyles.cfmStRightQuantity);
-				oObjR.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.cfmAlignRight);
-				oObjR.gAddItem("100", "Roherlös", PublicEnums.wfEnumAligns.cfmAlignRight,"", nStyleRevenue);
+				oObjR.gAddItem("100", "Periode", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignLeft);
+				oObjR.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignLeft);
+				oObjR.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", wfIRptInterface.PublicEnums.wfEnumStyles.cfmStRightQuantity);
+				oObjR.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
+				oObjR.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight,"", nStyleRevenue);
 				break;
 
 			case "1":
-				oObjR.gAddItem("70", "Periode", PublicEnums.wfEnumAligns.cfmAlignLeft);
-				oObjR.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.cfmAlignLeft);
-				oObjR.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.cfmAlignRight, "", PublicEnums.wfEnumStyles.cfmStRightQuantity);
-				oObjR.gAddItem("70", "Vergl.Menge", PublicEnums.wfEnumAligns.cfmAlignRight, "", PublicEnums.wfEnumStyles.cfmStRightQuantity);
+				oObjR.gAddItem("70", "Periode", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignLeft);
+				oObjR.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignLeft);
+				oObjR.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", wfIRptInterface.PublicEnums.wfEnumStyles.cfmStRightQuantity);
+				oObjR.gAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", wfIRptInterface.PublicEnums.wfEnumStyles.cfmStRightQuantity);
 				if (bShowDeviation)
-					oObjR.gAddItem("60", "%", PublicEnums.wfEnumAligns.cfmAlignRight);
+					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 
-				oObjR.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.cfmAlignRight);
-				oObjR.gAddItem("70", "Vergl.Umsatz", PublicEnums.wfEnumAligns.cfmAlignRight);
+				oObjR.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
+				oObjR.gAddItem("70", "Vergl.Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 				if (bShowDeviation)
-					oObjR.gAddItem("60", "%", PublicEnums.wfEnumAligns.cfmAlignRight);
+					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 
-				oObjR.gAddItem("70", "Roherlös", PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
-				oObjR.gAddItem("70", "Vergl.Erlös", PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
+				oObjR.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
+				oObjR.gAddItem("70", "Vergl.Erlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
 				if (bShowDeviation)
-					oObjR.gAddItem("60", "%", PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
+					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
 
 				break;
 
 			case "2":
-				oObjR.gAddItem("70", "Periode", PublicEnums.wfEnumAligns.cfmAlignLeft);
-				oObjR.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.cfmAlignLeft);
-				oObjR.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.cfmAlignRight, "", PublicEnums.wfEnumStyles.cfmStRightQuantity);
-				oObjR.gAddItem("70", "Planmenge", PublicEnums.wfEnumAligns.cfmAlignRight, "", PublicEnums.wfEnumStyles.cfmStRightQuantity);
+				oObjR.gAddItem("70", "Periode", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignLeft);
+				oObjR.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignLeft);
+				oObjR.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", wfIRptInterface.PublicEnums.wfEnumStyles.cfmStRightQuantity);
+				oObjR.gAddItem("70", "Planmenge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", wfIRptInterface.PublicEnums.wfEnumStyles.cfmStRightQuantity);
 				if (bShowDeviation)
-					oObjR.gAddItem("60", "%", PublicEnums.wfEnumAligns.cfmAlignRight);
+					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 
-				oObjR.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.cfmAlignRight);
-				oObjR.gAddItem("70", "Planumsatz", PublicEnums.wfEnumAligns.cfmAlignRight);
+				oObjR.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
+				oObjR.gAddItem("70", "Planumsatz", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 				if (bShowDeviation)
-					oObjR.gAddItem("60", "%", PublicEnums.wfEnumAligns.cfmAlignRight);
+					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 
-				oObjR.gAddItem("70", "Roherlös", PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
-				oObjR.gAddItem("70", "Planerlös", PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
+				oObjR.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
+				oObjR.gAddItem("70", "Planerlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
 				if (bShowDeviation)
-					oObjR.gAddItem("60", "%", PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
+					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
 				break;
 		}
 
@@ -163,7 +163,7 @@ public class TurnoverProdPer : IRptInterface
 		Recordset rsCopy;
 		string sCompare = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
 		string sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
-		lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.cfmPageSizeReportTest);
+		lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 		// The multiplier goes inside each CONVERT of turnover and revenue only. Quantities are
 		// never converted.
@@ -284,33 +284,33 @@ public class TurnoverProdPer : IRptInterface
 
 		oObjF = new clsRptFooter();
 		// The blank item and "Gesamt" line up under the Periode and Bezeichnung columns.
-		oObjF.gAddItem("", PublicEnums.wfEnumAligns.cfmAlignRight);
-		oObjF.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.cfmAlignRight);
+		oObjF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
+		oObjF.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 		// Quantity
-		oObjF.gAddItem(rsRes.Fields["SumQuantity"].cValue.Format("#,##0.####"), PublicEnums.wfEnumAligns.cfmAlignRight);
+		oObjF.gAddItem(rsRes.Fields["SumQuantity"].cValue.Format("#,##0.####"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 		if (sCompare != "0")
 		{
-			oObjF.gAddItem(rsResBudget.Fields["SumQuantity"].cValue.Format("#,##0.####"), PublicEnums.wfEnumAligns.cfmAlignRight);
+			oObjF.gAddItem(rsResBudget.Fields["SumQuantity"].cValue.Format("#,##0.####"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 			if (sCompareMode != "0")
-				oObjF.gAddItem(mcCompare(rsRes.Fields["SumQuantity"].cValue, rsResBudget.Fields["SumQuantity"].cValue, sCompareMode).Format("#,##0.####"), PublicEnums.wfEnumAligns.cfmAlignRight);
+				oObjF.gAddItem(mcCompare(rsRes.Fields["SumQuantity"].cValue, rsResBudget.Fields["SumQuantity"].cValue, sCompareMode).Format("#,##0.####"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 		}
 		// Turnover
-		oObjF.gAddItem(rsRes.Fields["SumTurnover"].cValue.Format("#,##0.00"), PublicEnums.wfEnumAligns.cfmAlignRight);
+		oObjF.gAddItem(rsRes.Fields["SumTurnover"].cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 		if (sCompare != "0")
 		{
-			oObjF.gAddItem(rsResBudget.Fields["SumTurnover"].cValue.Format("#,##0.00"), PublicEnums.wfEnumAligns.cfmAlignRight);
+			oObjF.gAddItem(rsResBudget.Fields["SumTurnover"].cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 			if (sCompareMode != "0")
-				oObjF.gAddItem(mcCompare(rsRes.Fields["SumTurnover"].cValue, rsResBudget.Fields["SumTurnover"].cValue, sCompareMode).Format("#,##0.00"), PublicEnums.wfEnumAligns.cfmAlignRight);
+				oObjF.gAddItem(mcCompare(rsRes.Fields["SumTurnover"].cValue, rsResBudget.Fields["SumTurnover"].cValue, sCompareMode).Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 		}
 		// Revenue 
 		if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
 		{
-			oObjF.gAddItem(rsRes.Fields["SumRevenue"].cValue.Format("#,##0.00"), PublicEnums.wfEnumAligns.cfmAlignRight);
+			oObjF.gAddItem(rsRes.Fields["SumRevenue"].cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 			if (sCompare != "0")
 			{
-				oObjF.gAddItem(rsResBudget.Fields["SumRevenue"].cValue.Format("#,##0.00"), PublicEnums.wfEnumAligns.cfmAlignRight);
+				oObjF.gAddItem(rsResBudget.Fields["SumRevenue"].cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 				if (sCompareMode != "0")
-					oObjF.gAddItem(mcCompare(rsRes.Fields["SumRevenue"].cValue, rsResBudget.Fields["SumRevenue"].cValue, sCompareMode).Format("#,##0.00"), PublicEnums.wfEnumAligns.cfmAlignRight);
+					oObjF.gAddItem(mcCompare(rsRes.Fields["SumRevenue"].cValue, rsResBudget.Fields["SumRevenue"].cValue, sCompareMode).Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 			}
 		}
 
@@ -327,7 +327,7 @@ public class TurnoverProdPer : IRptInterface
 		int lRows;
 		int lCount;
 
-		lRows = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.cfmPageSizeReportTest);
+		lRows = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 		lCount = DataMethods.glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams, false, false));
 
 		if (lCount > 0)

@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			return sCaption;
 		}
 
-		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			int	lPosProductID;
 
@@ -48,18 +48,18 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		public clsRptHeader goGetRptHeader(ClientInfo oClientInfo,string sParams)
 		{
 			clsRptHeader	oRptHeader;
-			var 	nStyles = default(PublicEnums.wfEnumStyles);
+			var 	nStyles = default(wfIRptInterface.PublicEnums.wfEnumStyles);
 
 			oRptHeader = new clsRptHeader();
 
 			if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-				nStyles = PublicEnums.wfEnumStyles.lHide;
+				nStyles = wfIRptInterface.PublicEnums.wfEnumStyles.lHide;
 
 			oRptHeader.gAddItem("100", "Kundennummer");
 			oRptHeader.gAddItem("*", "Kurzbezeichnung");
-			oRptHeader.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.lRight);
-			oRptHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.lRight);
-			oRptHeader.gAddItem("100", "Roherlös", PublicEnums.wfEnumAligns.lRight, "", (int) nStyles);
+			oRptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
+			oRptHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
+			oRptHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.lRight, "", (int) nStyles);
 			oRptHeader.gbTranslateDescriptions(oClientInfo);
 
 			return oRptHeader;
@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
 		public Recordset grsGetRptBody(ClientInfo oClientInfo,string sParams, int lPage)
 		{
-			int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.lForms);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
 			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "c.CustomerNumber");
@@ -104,13 +104,13 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			var oRs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
 
 			// aus Summenfelder füllen
-			oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.lRight);
-			oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.lRight);
-			oRptFooter.gAddItem(StringFunctions.Format(oRs.Fields["SumQuantity"].cValue, "#,##0.00"), PublicEnums.wfEnumAligns.lRight);
-			oRptFooter.gAddItem(StringFunctions.Format(oRs.Fields["SumTurnover"].cValue, "#,##0.00"), PublicEnums.wfEnumAligns.lRight);
+			oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
+			oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
+			oRptFooter.gAddItem(StringFunctions.Format(oRs.Fields["SumQuantity"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
+			oRptFooter.gAddItem(StringFunctions.Format(oRs.Fields["SumTurnover"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
 			// hier Permission-Abfrage für den Footer, je nachdem ob der User Sicht auf die Spalte hat.
 			if (Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-				oRptFooter.gAddItem(StringFunctions.Format(oRs.Fields["SumRevenue"].cValue, "#,##0.00"), PublicEnums.wfEnumAligns.lRight);
+				oRptFooter.gAddItem(StringFunctions.Format(oRs.Fields["SumRevenue"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
 
 			return oRptFooter;
 		}
@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		public int glGetRptPageCount(ClientInfo oClientInfo,string sParams, ref string sInfoText)
 		{
 			// Ermittlung der Anzahl der Bilder
-			int lPageSize = Settings.glGetPageSize(oClientInfo, PublicEnums.wfEnumPageSize.lForms);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			FastRecordset oRs = DataMethods.gfrsGetFastRecordsetDirect(oClientInfo, "SELECT DISTINCT v1.CustomerID FROM "
 																											+ "vwStatSalesVariants v1 "
@@ -188,7 +188,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 				{
 					string sCustomerGroupTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups",
 																															 "CustomerGroupName=" + DataTools.gsStr2Sql(sCustomerGroup),
-																															 "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+																															 "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (sCustomerGroupTree.bIsNotNullOrEmpty())
 						sClause = sClause.gsClauseAnd("v1.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups " +
 																					"WHERE CustomerGroupTree LIKE " + (sCustomerGroupTree + "%").gs2Sql() + ")");

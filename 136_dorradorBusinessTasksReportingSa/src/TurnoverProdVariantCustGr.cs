@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
         public dorrador.Sys.Data.Recordset grsGetRptBody(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
         {
-            int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfEnumPageSizeList);
+            int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
             string sOrder = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "CustomerGroup");
             if (sOrder != null && !System.Text.RegularExpressions.Regex.IsMatch(sOrder, @"^[\w\.\s,]*$"))
@@ -89,7 +89,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
         public int glGetRptPageCount(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfEnumPageSizeList);
+            int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             dorrador.Sys.Data.FastRecordset rs =
                 dorrador.Sys.Data.DataMethods.gfrsGetFastRecordsetDirect(oClientInfo,
                                                     "SELECT DISTINCT v1.CustomerGroup FROM vwStatSalesVariants v1 LEFT JOIN tdCustomerGroups cg ON cg.CustomerGroupName=v1.CustomerGroup WHERE " + msGetClause(oClientInfo, sParams));

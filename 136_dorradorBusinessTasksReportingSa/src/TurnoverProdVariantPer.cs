@@ -3,7 +3,7 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 using dorrador.Sys.Data;
 using dorrador.Sys.Xml;
-using dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
+using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Permissions;
 

@@ -56,7 +56,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       return sCaption;
     }
 
-    public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+    public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
     {
       string sInfoString = string.Empty;
       int lGroupID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
@@ -72,7 +72,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
     public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
     {
       clsRptHeader oRptHeader;
-      PublicEnums.wfEnumStyles nRespStyle = 0;
+      wfIRptInterface.PublicEnums.wfEnumStyles nRespStyle = 0;
 
       string sComparePeriodFrom = XmlFunctions.gsGetXMLText(sParams, "cboComparePeriodFrom");
       string sComparePeriodTo = XmlFunctions.gsGetXMLText(sParams, "cboComparePeriodTo");
@@ -85,35 +85,35 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       bool bShowPercent = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
 
       if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", string.Empty))
-        nRespStyle = PublicEnums.wfEnumStyles.etsResponsive_Max600;
+        nRespStyle = wfIRptInterface.PublicEnums.wfEnumStyles.etsResponsive_Max600;
 
       oRptHeader = new clsRptHeader();
 
       switch (sCompareInfo)
       {
         case "0":
-          oRptHeader.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.taLeftAlign);
-          oRptHeader.gAddItem("100", "Menge", PublicEnums.wfEnumAligns.taRightAlign);
-          oRptHeader.gAddItem("40", "BME", PublicEnums.wfEnumAligns.taLeftAlign);
-          oRptHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.taRightAlign);
-          oRptHeader.gAddItem("100", "Roherlös", PublicEnums.wfEnumAligns.taRightAlign, "", (int)nRespStyle);
+          oRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.taLeftAlign);
+          oRptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
+          oRptHeader.gAddItem("40", "BME", wfIRptInterface.PublicEnums.wfEnumAligns.taLeftAlign);
+          oRptHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
+          oRptHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign, "", (int)nRespStyle);
           break;
 
         case "1":
-          oRptHeader.gAddItem("*", "Bezeichnung", PublicEnums.wfEnumAligns.taLeftAlign);
-          oRptHeader.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.taRightAlign);
-          oRptHeader.gAddItem("70", "Vergl.Menge", PublicEnums.wfEnumAligns.taRightAlign);
-          oRptHeader.gAddItem("40", "BME", PublicEnums.wfEnumAligns.taLeftAlign);
+          oRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.taLeftAlign);
+          oRptHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
+          oRptHeader.gAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
+          oRptHeader.gAddItem("40", "BME", wfIRptInterface.PublicEnums.wfEnumAligns.taLeftAlign);
           if (bShowPercent)
-            oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.taRightAlign);
-          oRptHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.taRightAlign);
-          oRptHeader.gAddItem("70", "Vergl.Umsatz", PublicEnums.wfEnumAligns.taRightAlign);
+            oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
+          oRptHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
+          oRptHeader.gAddItem("70", "Vergl.Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
           if (bShowPercent)
-            oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.taRightAlign);
-          oRptHeader.gAddItem("70", "Roherlös", PublicEnums.wfEnumAligns.taRightAlign, "", (int)nRespStyle);
-          oRptHeader.gAddItem("70", "Vergl.Erlös", PublicEnums.wfEnumAligns.taRightAlign, "", (int)nRespStyle);
+            oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
+          oRptHeader.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign, "", (int)nRespStyle);
+          oRptHeader.gAddItem("70", "Vergl.Erlös", wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign, "", (int)nRespStyle);
           if (bShowPercent)
-            oRptHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.taRightAlign, "", (int)nRespStyle);
+            oRptHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign, "", (int)nRespStyle);
           break;
       }
 
@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
     {
       Recordset rsData;
 
-      int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.etpsReport);
+      int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
       string sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
       string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
       sOrder = Regex.Replace(sOrder, @"[^\w\s,\.]", string.Empty);
@@ -310,37 +310,37 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
       Recordset rsData = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
 
-      oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.taRightAlign);
-      oRptFooter.gAddItem(StringFunctions.Format(rsData["SumQuantity"].cValue, "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+      oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
+      oRptFooter.gAddItem(StringFunctions.Format(rsData["SumQuantity"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
       if (sCompareInfo != "0")
       {
-        oRptFooter.gAddItem(StringFunctions.Format(rsData["SumQuantityCompare"].cValue, "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+        oRptFooter.gAddItem(StringFunctions.Format(rsData["SumQuantityCompare"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
       }
-      oRptFooter.gAddItem(string.Empty, PublicEnums.wfEnumAligns.taRightAlign);
+      oRptFooter.gAddItem(string.Empty, wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
       if ((sCompareInfo != "0") && (sCompareMode != "0"))
       {
-        oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsData["SumQuantity"].cValue, rsData["SumQuantityCompare"].cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+        oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsData["SumQuantity"].cValue, rsData["SumQuantityCompare"].cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
       }
-      oRptFooter.gAddItem(StringFunctions.Format(rsData.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+      oRptFooter.gAddItem(StringFunctions.Format(rsData.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
 
       if (sCompareInfo != "0")
       {
-        oRptFooter.gAddItem(StringFunctions.Format(rsData["SumTurnoverCompare"].cValue, "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+        oRptFooter.gAddItem(StringFunctions.Format(rsData["SumTurnoverCompare"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
         if (sCompareMode != "0")
         {
-          oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsData["SumTurnover"].cValue, rsData["SumTurnoverCompare"].cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+          oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsData["SumTurnover"].cValue, rsData["SumTurnoverCompare"].cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
         }
       }
 
       if (Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", string.Empty))
       {
-        oRptFooter.gAddItem(StringFunctions.Format(rsData.get_Fields("SumRevenue").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+        oRptFooter.gAddItem(StringFunctions.Format(rsData.get_Fields("SumRevenue").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
         if (sCompareInfo != "0")
         {
-          oRptFooter.gAddItem(StringFunctions.Format(rsData["SumRevenueCompare"].cValue, "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+          oRptFooter.gAddItem(StringFunctions.Format(rsData["SumRevenueCompare"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
           if (sCompareMode != "0")
           {
-            oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsData["SumRevenue"].cValue, rsData["SumRevenueCompare"].cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+            oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsData["SumRevenue"].cValue, rsData["SumRevenueCompare"].cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
           }
         }
       }
@@ -349,7 +349,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
     public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
     {
-      int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.etpsReport);
+      int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
       Recordset rsData = null;
       int lCount = 0;
@@ -428,37 +428,37 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
       Recordset rsData = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
 
-      oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Summe"), PublicEnums.wfEnumAligns.taRightAlign);
-      oRptFooter.gAddItem(StringFunctions.Format(rsData["SumQuantity"].cValue, "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+      oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Summe"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
+      oRptFooter.gAddItem(StringFunctions.Format(rsData["SumQuantity"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
       if (sCompareInfo != "0")
       {
-        oRptFooter.gAddItem(StringFunctions.Format(rsData["SumQuantityCompare"].cValue, "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+        oRptFooter.gAddItem(StringFunctions.Format(rsData["SumQuantityCompare"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
       }
-      oRptFooter.gAddItem(string.Empty, PublicEnums.wfEnumAligns.taRightAlign);
+      oRptFooter.gAddItem(string.Empty, wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
       if ((sCompareInfo != "0") && (sCompareMode != "0"))
       {
-        oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsData["SumQuantity"].cValue, rsData["SumQuantityCompare"].cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+        oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsData["SumQuantity"].cValue, rsData["SumQuantityCompare"].cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
       }
-      oRptFooter.gAddItem(StringFunctions.Format(rsData.get_Fields("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+      oRptFooter.gAddItem(StringFunctions.Format(rsData.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
 
       if (sCompareInfo != "0")
       {
-        oRptFooter.gAddItem(StringFunctions.Format(rsData["SumTurnoverCompare"].cValue, "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+        oRptFooter.gAddItem(StringFunctions.Format(rsData["SumTurnoverCompare"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
         if (sCompareMode != "0")
         {
-          oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsData["SumTurnover"].cValue, rsData["SumTurnoverCompare"].cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+          oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsData["SumTurnover"].cValue, rsData["SumTurnoverCompare"].cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
         }
       }
 
       if (Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", string.Empty))
       {
-        oRptFooter.gAddItem(StringFunctions.Format(rsData.get_Fields("SumRevenue").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+        oRptFooter.gAddItem(StringFunctions.Format(rsData.get_Fields("SumRevenue").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
         if (sCompareInfo != "0")
         {
-          oRptFooter.gAddItem(StringFunctions.Format(rsData["SumRevenueCompare"].cValue, "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+          oRptFooter.gAddItem(StringFunctions.Format(rsData["SumRevenueCompare"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
           if (sCompareMode != "0")
           {
-            oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsData["SumRevenue"].cValue, rsData["SumRevenueCompare"].cValue, sCompareMode), "#,##0.00"), PublicEnums.wfEnumAligns.taRightAlign);
+            oRptFooter.gAddItem(StringFunctions.Format(mcCompare(rsData["SumRevenue"].cValue, rsData["SumRevenueCompare"].cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.taRightAlign);
           }
         }
       }

@@ -43,15 +43,15 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             return sResult;
         }
 
-        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+        public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             return "";
         }
 
         public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
         {
-            PublicEnums.wfEnumStyles lActual = 0;
-            PublicEnums.wfEnumStyles lBold = PublicEnums.wfEnumStyles.wfcbsTimesDefault;
+            wfIRptInterface.PublicEnums.wfEnumStyles lActual = 0;
+            wfIRptInterface.PublicEnums.wfEnumStyles lBold = wfIRptInterface.PublicEnums.wfEnumStyles.wfcbsTimesDefault;
             bool bShowCompPerc = (XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0");
 
             // Pruefen, ob Benutzer Zugang zum Roherloes hat, wenn nein,
@@ -59,59 +59,59 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
             {
-                lActual = PublicEnums.wfEnumStyles.wfcbsDisabled;
-                lBold = PublicEnums.wfEnumStyles.wfcbsDisabled;
+                lActual = wfIRptInterface.PublicEnums.wfEnumStyles.wfcbsDisabled;
+                lBold = wfIRptInterface.PublicEnums.wfEnumStyles.wfcbsDisabled;
             }
 
             clsRptHeader oHeader = new clsRptHeader();
             oHeader.gAddItem("70", "ArtikelNr");
             oHeader.gAddItem("*", "Kurzbezeichnung");
-            oHeader.gAddItem("150", "Kurzbez.(Zusatz)", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
-            oHeader.gAddItem("150", "Bezeichnung", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
-            oHeader.gAddItem("150", "Bezeichnung(Zusatz)", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
-            oHeader.gAddItem("100", "Hersteller", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
-            oHeader.gAddItem("100", "HSt-Nr.", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
-            oHeader.gAddItem("150", "Artikelgruppe", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
-            oHeader.gAddItem("80", "Artikeltyp", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
-            oHeader.gAddItem("80", "EAN", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
-            oHeader.gAddItem("80", "Zolltarifnr", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
-            oHeader.gAddItem("70", "Menge", PublicEnums.wfEnumAligns.wfalRight, "", 1024);
+            oHeader.gAddItem("150", "Kurzbez.(Zusatz)", 0, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("150", "Bezeichnung", 0, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("150", "Bezeichnung(Zusatz)", 0, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("100", "Hersteller", 0, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("100", "HSt-Nr.", 0, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("150", "Artikelgruppe", 0, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("80", "Artikeltyp", 0, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("80", "EAN", 0, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("80", "Zolltarifnr", 0, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", 1024);
             switch (XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0"))
             {
                 case "0":
                     oHeader.gAddItem("40", "BME");
-                    oHeader.gAddItem("100", "Umsatz", PublicEnums.wfEnumAligns.wfalRight);
-                    oHeader.gAddItem("100", "Roherlös", PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
-                    oHeader.gAddItem("100", "Roherlös %", PublicEnums.wfEnumAligns.wfalRight, "", (int)lBold);
+                    oHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
+                    oHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
+                    oHeader.gAddItem("100", "Roherlös %", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", (int)lBold);
                     break;
                 case "1":
-                    oHeader.gAddItem("70", "Vergl.Menge", PublicEnums.wfEnumAligns.wfalRight, "", 1024);
+                    oHeader.gAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", 1024);
                     oHeader.gAddItem("40", "BME");
-                    if (bShowCompPerc) oHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfalRight);
-                    oHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.wfalRight);
-                    oHeader.gAddItem("70", "Vergl.Umsatz", PublicEnums.wfEnumAligns.wfalRight);
-                    if (bShowCompPerc) oHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfalRight);
-                    oHeader.gAddItem("70", "Roherlös", PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
-                    oHeader.gAddItem("70", "Vergl.Erlös", PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
-                    if (bShowCompPerc) oHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
-                    oHeader.gAddItem("70", "Roherlös %", PublicEnums.wfEnumAligns.wfalRight, "", (int)lBold);
-                    oHeader.gAddItem("90", "Vergl.Erlös %", PublicEnums.wfEnumAligns.wfalRight, "", (int)lBold);
+                    if (bShowCompPerc) oHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
+                    oHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
+                    oHeader.gAddItem("70", "Vergl.Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
+                    if (bShowCompPerc) oHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
+                    oHeader.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
+                    oHeader.gAddItem("70", "Vergl.Erlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
+                    if (bShowCompPerc) oHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
+                    oHeader.gAddItem("70", "Roherlös %", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", (int)lBold);
+                    oHeader.gAddItem("90", "Vergl.Erlös %", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", (int)lBold);
                     break;
                 case "2":
-                    oHeader.gAddItem("70", "Planmenge", PublicEnums.wfEnumAligns.wfalRight, "", 1024);
+                    oHeader.gAddItem("70", "Planmenge", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", 1024);
                     oHeader.gAddItem("40", "BME");
-                    if (bShowCompPerc) oHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfalRight);
-                    oHeader.gAddItem("70", "Umsatz", PublicEnums.wfEnumAligns.wfalRight);
-                    oHeader.gAddItem("70", "Planumsatz", PublicEnums.wfEnumAligns.wfalRight);
-                    if (bShowCompPerc) oHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfalRight);
-                    oHeader.gAddItem("70", "Roherlös", PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
-                    oHeader.gAddItem("70", "Planerlös", PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
-                    if (bShowCompPerc) oHeader.gAddItem("60", "%", PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
-                    oHeader.gAddItem("70", "Roherlös %", PublicEnums.wfEnumAligns.wfalRight, "", (int)lBold);
-                    oHeader.gAddItem("90", "Vergl.Erlös %", PublicEnums.wfEnumAligns.wfalRight, "", (int)lBold);
+                    if (bShowCompPerc) oHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
+                    oHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
+                    oHeader.gAddItem("70", "Planumsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
+                    if (bShowCompPerc) oHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
+                    oHeader.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
+                    oHeader.gAddItem("70", "Planerlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
+                    if (bShowCompPerc) oHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", (int)lActual);
+                    oHeader.gAddItem("70", "Roherlös %", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", (int)lBold);
+                    oHeader.gAddItem("90", "Vergl.Erlös %", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", (int)lBold);
                     break;
             }
-            oHeader.gAddItem("80", "Artikelbild", PublicEnums.wfEnumAligns.wfalCenter, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("80", "Artikelbild", wfIRptInterface.PublicEnums.wfEnumAligns.wfalCenter, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfcbsTimesDefault);
             //Attribute
             dorrador.BusinessTasks.Reporting.wfIRptInterface.ReportingTools.gAddAttributeColumns(oClientInfo, 2000, oHeader, true, "p.ProductID", ref sAttrFields, ref sAttrTable, ref sAttrGroupFields);
 
@@ -128,7 +128,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         public Sys.Data.Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
             Recordset rsResult;
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfllpReport);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             string sQry = "";
             string sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
@@ -302,62 +302,62 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             // Resultsetfooter
             oFooter = new clsRptFooter();
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "ArtikelNr");
-            oFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), PublicEnums.wfEnumAligns.wfalRight);
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "Kurzbez.(Zusatz)");
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "Bezeichnung");
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "Bezeichnung(Zusatz)");
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "Hersteller");
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "HSt-Nr.");
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "Artikelgruppe");
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "Artikeltyp");
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "EAN");
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "Zolltarifnr");
-            oFooter.gAddItem((Sys.Tools.StringFunctions.Format(rsTotals.get_Fields("SumQuantity").cValue, "#,##0.####")), PublicEnums.wfEnumAligns.wfalRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "ArtikelNr");
+            oFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "Kurzbez.(Zusatz)");
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "Bezeichnung");
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "Bezeichnung(Zusatz)");
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "Hersteller");
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "HSt-Nr.");
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "Artikelgruppe");
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "Artikeltyp");
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "EAN");
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "Zolltarifnr");
+            oFooter.gAddItem((Sys.Tools.StringFunctions.Format(rsTotals.get_Fields("SumQuantity").cValue, "#,##0.####")), wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
             if (sCompareValues != "0")
-                oFooter.gAddItem((Sys.Tools.StringFunctions.Format(rsTotalsComp.get_Fields("SumQuantity").cValue, "#,##0.####")), PublicEnums.wfEnumAligns.wfalRight);
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "BME");
+                oFooter.gAddItem((Sys.Tools.StringFunctions.Format(rsTotalsComp.get_Fields("SumQuantity").cValue, "#,##0.####")), wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "BME");
             if (sCompareValues != "0" && sCompareMode != "0")
-                oFooter.gAddItem((Sys.Tools.StringFunctions.Format(mcCompare(rsTotals.get_Fields("SumQuantity").cValue, rsTotalsComp.get_Fields("SumQuantity").cValue, sCompareMode), "#,##0.####")), PublicEnums.wfEnumAligns.wfalRight);
-            oFooter.gAddItem((Sys.Tools.StringFunctions.Format(rsTotals.get_Fields("SumTurnover").cValue, "#,##0.00")), PublicEnums.wfEnumAligns.wfalRight);
+                oFooter.gAddItem((Sys.Tools.StringFunctions.Format(mcCompare(rsTotals.get_Fields("SumQuantity").cValue, rsTotalsComp.get_Fields("SumQuantity").cValue, sCompareMode), "#,##0.####")), wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
+            oFooter.gAddItem((Sys.Tools.StringFunctions.Format(rsTotals.get_Fields("SumTurnover").cValue, "#,##0.00")), wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
             if (sCompareValues != "0")
             {
-                oFooter.gAddItem((Sys.Tools.StringFunctions.Format(rsTotalsComp.get_Fields("SumTurnover").cValue, "#,##0.00")), PublicEnums.wfEnumAligns.wfalRight);
+                oFooter.gAddItem((Sys.Tools.StringFunctions.Format(rsTotalsComp.get_Fields("SumTurnover").cValue, "#,##0.00")), wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
                 if (sCompareMode != "0")
-                    oFooter.gAddItem((Sys.Tools.StringFunctions.Format(mcCompare(rsTotals.get_Fields("SumTurnover").cValue, rsTotalsComp.get_Fields("SumTurnover").cValue, sCompareMode), "#,##0.00")), PublicEnums.wfEnumAligns.wfalRight);
+                    oFooter.gAddItem((Sys.Tools.StringFunctions.Format(mcCompare(rsTotals.get_Fields("SumTurnover").cValue, rsTotalsComp.get_Fields("SumTurnover").cValue, sCompareMode), "#,##0.00")), wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
             }
 
             if (Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
             {
-                oFooter.gAddItem((Sys.Tools.StringFunctions.Format(rsTotals.get_Fields("SumRevenue").cValue, "#,##0.00")), PublicEnums.wfEnumAligns.wfalRight);
+                oFooter.gAddItem((Sys.Tools.StringFunctions.Format(rsTotals.get_Fields("SumRevenue").cValue, "#,##0.00")), wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
                 if (sCompareValues != "0")
                 {
-                    oFooter.gAddItem((Sys.Tools.StringFunctions.Format(rsTotalsComp.get_Fields("SumRevenue").cValue, "#,##0.00")), PublicEnums.wfEnumAligns.wfalRight);
+                    oFooter.gAddItem((Sys.Tools.StringFunctions.Format(rsTotalsComp.get_Fields("SumRevenue").cValue, "#,##0.00")), wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
                     if (sCompareMode != "0")
-                        oFooter.gAddItem((Sys.Tools.StringFunctions.Format(mcCompare(rsTotals.get_Fields("SumRevenue").cValue, rsTotalsComp.get_Fields("SumRevenue").cValue, sCompareMode), "#,##0.00")), PublicEnums.wfEnumAligns.wfalRight);
+                        oFooter.gAddItem((Sys.Tools.StringFunctions.Format(mcCompare(rsTotals.get_Fields("SumRevenue").cValue, rsTotalsComp.get_Fields("SumRevenue").cValue, sCompareMode), "#,##0.00")), wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
                     if (ReportingTools.gbSettingShowCol(oClientInfo, "SalesTurnoverProducts", "Roherlös %") && rsTotals.get_Item("SumTurnover").cValue != 0)
-                        oFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsTotals.get_Item("SumRevenue").cValue * 100 / rsTotals.get_Item("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfalRight);
+                        oFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsTotals.get_Item("SumRevenue").cValue * 100 / rsTotals.get_Item("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
                     else
-                        oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "Roherlös %");
+                        oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "Roherlös %");
                     if (ReportingTools.gbSettingShowCol(oClientInfo, "SalesTurnoverProducts", "Vergl.Erlös %") && rsTotalsComp.get_Item("SumTurnover").cValue != 0)
-                        oFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsTotalsComp.get_Item("SumRevenue").cValue * 100 / rsTotalsComp.get_Item("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfalRight);
+                        oFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsTotalsComp.get_Item("SumRevenue").cValue * 100 / rsTotalsComp.get_Item("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
                     else
-                        oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "Vergl.Erlös %");
+                        oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "Vergl.Erlös %");
                 }
                 else
                 {
                     if (ReportingTools.gbSettingShowCol(oClientInfo, "SalesTurnoverProducts", "Roherlös %") && rsTotals.get_Item("SumTurnover").cValue != 0)
-                        oFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsTotals.get_Item("SumRevenue").cValue * 100 / rsTotals.get_Item("SumTurnover").cValue, "#,##0.00"), PublicEnums.wfEnumAligns.wfalRight);
+                        oFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsTotals.get_Item("SumRevenue").cValue * 100 / rsTotals.get_Item("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);
                     else
-                        oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "Roherlös %");
+                        oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "Roherlös %");
                 }
             }
             else
             {
-                oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight);  //SumRevenue
+                oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight);  //SumRevenue
             }
 
-            oFooter.gAddItem("", PublicEnums.wfEnumAligns.wfalRight, "Artikelbild");
+            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "Artikelbild");
             return oFooter;
         }
 
@@ -368,7 +368,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             string sQry = "";
 
             string sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
-            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfllpReport);
+            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sClause = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1;cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
             switch (sCompareValues)
             {

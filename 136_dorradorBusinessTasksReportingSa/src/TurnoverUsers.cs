@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                                          string sParams,
                                          wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfEnumRptGroupHeader)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // In modes 1 and 2 the group value is the raw user name selected as RptGroupValue.
                 // It is turned into the user's description only here, for display.
@@ -116,7 +116,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             Recordset  rsData;
                 
             lMode      = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboMode", ""));
-            lPageSize  = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfEnumPageSizeExtra);
+            lPageSize  = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             rsData = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo,
                                                                 lPage,
@@ -126,7 +126,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                                                                 msGetClause(oClientInfo, sParams),
                                                                 msGetGroup(oClientInfo, sParams),
                                                                 msGetOrder(oClientInfo, sParams),
-                                                                PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // translate user id into user name
             if (lMode == 0)
@@ -166,7 +166,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                                                             msGetClause(oClientInfo, sParams),
                                                             "",
                                                             "",
-                                                            PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // An aggregate query with no GROUP BY normally returns one row even when nothing
             // matches, with NULL sums. So this check mostly guards against a missing recordset
@@ -226,7 +226,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             FastRecordset     rsData;
 
             lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo,
-                                                        Sys.Main.PublicEnums.wfEnumPageSize.wfEnumPageSizeExtra);
+                                                        Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             rsData = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo,
                                                                msGetFields(oClientInfo, sParams),
@@ -234,7 +234,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                                                                msGetClause(oClientInfo, sParams),
                                                                msGetGroup(oClientInfo, sParams),
                                                                msGetOrder(oClientInfo, sParams),
-                                                               PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                               dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // An empty result leaves lCount at 0, so the report has no pages instead of a single
             // empty one.
@@ -274,7 +274,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                                                             sClause,
                                                             "",
                                                             "",
-                                                            PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (!rsData.EOF)
             {

@@ -23,7 +23,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 			if (lRecords > 0)
 			{
 				int lPageSize;
-				lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.enCommonLongList);
+				lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				return (lRecords - 1) / lPageSize + 1;
 			}
 			else return 0;
@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 			}
 			if (sDateClause.bIsNotNullOrEmpty()) sDateClause = " AND " + sDateClause;
 			
-			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.enCommonLongList);
+			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			
 			sClause = msGetClause(oClientInfo, sParams);
 			

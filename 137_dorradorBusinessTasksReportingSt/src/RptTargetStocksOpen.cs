@@ -36,7 +36,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 			if (lRecords > 0)
 			{
 				int lPageSize;
-				lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.enCommonLongList);
+				lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				return (lRecords - 1) / lPageSize + 1;
 			}
 			else return 0;
@@ -63,7 +63,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 		public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
 			int lPageSize;
-			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.enCommonLongList);
+			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			
 			string sFields;
 			string sTables;

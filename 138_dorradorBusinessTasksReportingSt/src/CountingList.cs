@@ -1,9 +1,9 @@
 using dorrador.BusinessTasks.Base.ProductUnits;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.PublicEnums;
+using static dorrador.Sys.Main.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using MF = dorrador.Sys.Xml;
@@ -47,7 +47,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
     {	
         string sInfoString = "";
 	    
-        if (nInfoString == I.PublicEnums.wfEnumRptInfoStrings.wfRptGroupInfoString)
+        if (nInfoString == I.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
         {
             string sWarehouseDesc = DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + MF.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "").glCInt().ToString(), "", wfEnumDataSources.wfDataSourceData);
 			// The "$EntityWarehouses$" prefix and the optional "$PageBreak$" suffix are markers
@@ -161,7 +161,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
                     " AND tdSerialNumbers.ProductID = tdInventoryPos.ProductID ";                
         }
 
-        lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfRolePageSize);
+        lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
         bShowInLME = MF.XmlFunctions.gsGetXMLText(sParams, "chkShowInLME", "") == "-1";
         bShowName = MF.XmlFunctions.gsGetXMLText(sParams, "chkShowName", "") == "-1";
         bShowAllVariants = MF.XmlFunctions.gsGetXMLText(sParams, "chkShowAllVariants", "") == "-1";
@@ -496,7 +496,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
         if (lRecCount > 0) 
         {
             // Returns PageCount for requested PageSize
-            lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfRolePageSize);
+            lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             // Rounds up. For example, 101 records with a page size of 50 give ((101 - 1) / 50) + 1
             // = 3 pages.
             return ((lRecCount - 1) / lPageSize) + 1;

@@ -32,7 +32,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
         public string gsGetRptInfoString(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             string sResult = "";
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfinfoGroupText)
+            if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 string sWarehouse= dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" +
                               dorrador.Sys.Tools.DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString());
@@ -55,21 +55,21 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             
             dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader oClsRptHeader = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader();
 
-            oClsRptHeader.gAddItem("80", "Artikel", PublicEnums.wfEnumAligns.wfAlignLeft, "");
-            oClsRptHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfAlignLeft, "");
-            oClsRptHeader.gAddItem("80", "HSt-Nr.", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall);
+            oClsRptHeader.gAddItem("80", "Artikel", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "");
+            oClsRptHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "");
+            oClsRptHeader.gAddItem("80", "HSt-Nr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall);
             // This column has to match the BalanceSystem field added to the body only under the
             // same condition, or columns shift.
             if (dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkShowBalanceSystem", "") == "-1")
-                oClsRptHeader.gAddItem("60", "Buchbestand", PublicEnums.wfEnumAligns.wfAlignRight, "");
-            oClsRptHeader.gAddItem("60", "Istbestand", PublicEnums.wfEnumAligns.wfAlignRight, "");
-            oClsRptHeader.gAddItem("30", "ME", PublicEnums.wfEnumAligns.wfAlignLeft, "");
-            oClsRptHeader.gAddItem("120", "Erfasst durch", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall);
-            oClsRptHeader.gAddItem("120", "Erfasst am", PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall | PublicEnums.wfEnumHeaderItemStyles.wfStyleItalic);
+                oClsRptHeader.gAddItem("60", "Buchbestand", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "");
+            oClsRptHeader.gAddItem("60", "Istbestand", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "");
+            oClsRptHeader.gAddItem("30", "ME", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "");
+            oClsRptHeader.gAddItem("120", "Erfasst durch", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall);
+            oClsRptHeader.gAddItem("120", "Erfasst am", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall | PublicEnums.wfEnumHeaderItemStyles.wfStyleItalic);
             // Values are shown with two to four decimals, for example 12.5 as 12.50 and 1.23456 as
             // 1.2346.
-            var oclsRptHeaderItem = oClsRptHeader.goAddItem("120", "Buchwert", PublicEnums.wfEnumAligns.wfAlignRight,  "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall); oclsRptHeaderItem.sNumberFormat = "0.00##";
-            oclsRptHeaderItem= oClsRptHeader.goAddItem("120", "Erfasster Wert", PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall | PublicEnums.wfEnumHeaderItemStyles.wfStyleUnderline); oclsRptHeaderItem.sNumberFormat = "0.00##";
+            var oclsRptHeaderItem = oClsRptHeader.goAddItem("120", "Buchwert", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight,  "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall); oclsRptHeaderItem.sNumberFormat = "0.00##";
+            oclsRptHeaderItem= oClsRptHeader.goAddItem("120", "Erfasster Wert", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall | PublicEnums.wfEnumHeaderItemStyles.wfStyleUnderline); oclsRptHeaderItem.sNumberFormat = "0.00##";
 
             //Kanale zum programmieren...
             dorrador.Sys.Tools.DynamicObject oParams = new dorrador.Sys.Tools.DynamicObject();
@@ -138,7 +138,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
                 if (bShowSerials) sJoin2 += " AND (tdInventoryPos.ProductID = tdSerialNumbers.ProductID or tdSerialNumbers.ProductID is null)";
             }
 
-            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageReport);
+            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sFields = "tdInventoryPos.WarehouseID AS RptGroupValue, " +
                      " tdProducts.ProductID AS EntityProducts, " +
                      " tdProducts.ProductNumber, " +
@@ -335,7 +335,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
 
             if (lRows > 0)
             {
-                lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageReport);
+                lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // Pages are rounded up: 101 rows at 50 per page give (100 / 50) + 1 = 3.
                 return (lRows - 1) / lPageSize + 1;
             }

@@ -1,11 +1,11 @@
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.PublicEnums;
+using static dorrador.Sys.Main.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Xml;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
-using dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
+using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 using dorrador.BusinessTasks.Base.ProductUnits;
 
 namespace dorrador.BusinessTasks.Reporting.StockInventory
@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfEnumRptInfoStrings nInfoString)
         {
             string functionReturnValue = "";
-            if (nInfoString == wfEnumRptInfoStrings.RptGroupValue)
+            if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 int lWarehouseID;
                 int.TryParse(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"), out lWarehouseID);
@@ -63,7 +63,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
 
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
-            int nPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfList);
+            int nPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             string sQuery = "tdInventoryPos.WarehouseID AS RptGroupValue,  tdProducts.ProductID AS EntityProducts,  tdProducts.ProductNumber,  CAST(tdProducts.Matchcode AS VARCHAR(255)) + CASE FixVariantID when 0 then '' else ' : ' + ISNULL(FixVariants.VariantDesc,'') end  AS Matchcode, tdProducts.ManufacturerNumber,  tdProductGroups.ProductGroupDesc, ";
 
             string sAddQuery = "";
@@ -293,7 +293,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
 
             if (lCount > 0)
             {
-                nPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfList);
+                nPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 
                 return (lCount - 1) / nPageSize + 1;
             }

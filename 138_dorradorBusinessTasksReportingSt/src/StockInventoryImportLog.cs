@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             }
             else
             {
-                int iPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeLinesInReport);
+                int iPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 iFrom = (lPage - 1) * iPageSize;
                 iTo = iFrom + iPageSize;
             }
@@ -112,7 +112,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             iRecords = aLines.Length;
             if (iRecords > 0)
             {
-                iPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeLinesInReport);
+                iPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 iRetValue = (iRecords - 1) / iPageSize + 1;
             }
 

@@ -124,7 +124,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             string sGroup = string.Empty;
 
             //Zaehler ermitteln
-            lPageSize = modMain.glGetPageSize(oClientInfo, enums.wfEnumPageSize.wfPageSizeReport);
+            lPageSize = modMain.glGetPageSize(oClientInfo, enums.wfEnumPageSize.wfPageSizeReporting);
             sSelect = msGetSelect(oClientInfo, sParams);
             sFrom = msGetFrom(oClientInfo, sParams);
             sClause = msGetClause(oClientInfo, sParams);
@@ -137,7 +137,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
 
             if (lCount > 0)
             {
-                lPageSize = modMain.glGetPageSize(oClientInfo, enums.wfEnumPageSize.wfPageSizeReport);
+                lPageSize = modMain.glGetPageSize(oClientInfo, enums.wfEnumPageSize.wfPageSizeReporting);
                 // Rounds up: e.g. 101 rows with a page size of 50 give (100 / 50) + 1 = 3 pages.
                 // With zero rows the result stays 0.
                 functionReturnValue = (lCount - 1) / lPageSize + 1;
@@ -196,7 +196,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             string sPerWarehouse = xml.gsGetXMLText(sParams, "chkPerWarehouse");
 
             //******* SQL-Daten ******************************************************
-            lPageSize = modMain.glGetPageSize(oClientInfo, enums.wfEnumPageSize.wfPageSizeReport);
+            lPageSize = modMain.glGetPageSize(oClientInfo, enums.wfEnumPageSize.wfPageSizeReporting);
             sSelect = msGetSelect(oClientInfo, sParams);
             sFrom = msGetFrom(oClientInfo, sParams);
             sClause = msGetClause(oClientInfo, sParams);

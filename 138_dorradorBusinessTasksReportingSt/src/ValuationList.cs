@@ -22,13 +22,13 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             string sRetValue = "";
             string sWarehouse;
 
-            if (nInfoString==wfIRpt.PublicEnums.wfEnumRptInfoStrings.wfRptGroupString)
+            if (nInfoString==wfIRpt.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 sWarehouse = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + DataTypeFunctions.glCInt(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue")).ToString(), "", wfData.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sRetValue = "$EntityWarehouses$" + Dictionary.gsTranslate(oClientInfo, "Lager") + ": " + sWarehouse + BasicFunctions.IIf(XmlFunctions.gsGetXMLText(sParams, "chkNewWarehousePage") == "-1","$PageBreak$","");
             }
 
-            if (nInfoString==wfIRpt.PublicEnums.wfEnumRptInfoStrings.wfRptInfoData1)
+            if (nInfoString==wfIRpt.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 int lInventoryID;
 
@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             int lPageSize;
             string sClause, sSelect, sFrom, sOrderByItems, sInnerJoinFilterCondition="";
 
-            lPageSize=dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeLinesInReport);
+            lPageSize=dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             if (dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder")=="tdAddresses.Matchcode")
             {
@@ -262,7 +262,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
                 sInnerJoinFilterCondition + "INNER JOIN tdWarehouses ON tdInventoryPos.WarehouseID = tdWarehouses.WarehouseID", sClause,"*");
             if (lRecords>0)
             {
-                lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeLinesInReport);
+                lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 iRetValue = (lRecords - 1) / lPageSize + 1;
             }
 

@@ -1,6 +1,6 @@
 using System;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
@@ -27,7 +27,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 			
 			if (lCount > 0)
 			{
-				long lSettingsID = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeRpt);
+				long lSettingsID = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 				return Convert.ToInt32((((lCount - 1) / lSettingsID)) + 1);
 			}
 			else
@@ -53,26 +53,26 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 			switch (mlEntityID)
 			{
 				case 0:
-					oHeader.gAddItem("100", "Bezug auf", PublicEnums.wfEnumAligns.wfLeft);
-					oHeader.gAddItem("200", " ", PublicEnums.wfEnumAligns.wfLeft);
+					oHeader.gAddItem("100", "Bezug auf", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
+					oHeader.gAddItem("200", " ", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
 					break;
 				case wfEntityIDs.wfArticle:
-					oHeader.gAddItem("100", "Artikelnr", PublicEnums.wfEnumAligns.wfLeft);
-					oHeader.gAddItem("200", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfLeft);
+					oHeader.gAddItem("100", "Artikelnr", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
+					oHeader.gAddItem("200", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
 					break;
 				case wfEntityIDs.wfWPText:
-					oHeader.gAddItem("200", "Text", PublicEnums.wfEnumAligns.wfLeft);
+					oHeader.gAddItem("200", "Text", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
 					break;
 				case wfEntityIDs.wfSupportCases:
-					oHeader.gAddItem("100", "Supportfallnr", PublicEnums.wfEnumAligns.wfLeft);
-					oHeader.gAddItem("200", "Supportfall Bezeichnung", PublicEnums.wfEnumAligns.wfLeft);
+					oHeader.gAddItem("100", "Supportfallnr", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
+					oHeader.gAddItem("200", "Supportfall Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
 					break;
 			}
-			oHeader.gAddItem("90", "Adressnr", PublicEnums.wfEnumAligns.wfLeft);
-			oHeader.gAddItem("200", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfLeft);
-			oHeader.gAddItem("75", "Bewertung", PublicEnums.wfEnumAligns.wfLeft);
-			oHeader.gAddItem("100", "Datum", PublicEnums.wfEnumAligns.wfLeft);
-			oHeader.gAddItem("*", "Kommentar", PublicEnums.wfEnumAligns.wfLeft);
+			oHeader.gAddItem("90", "Adressnr", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
+			oHeader.gAddItem("200", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
+			oHeader.gAddItem("75", "Bewertung", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
+			oHeader.gAddItem("100", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
+			oHeader.gAddItem("*", "Kommentar", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
 
 			return oHeader;
 		}
@@ -81,7 +81,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 		{
 			Recordset rs;
 			
-			int lSettingsID = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeRpt);
+			int lSettingsID = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 		    string sFields;
 		    string sTables = msGetTables();
             string sClause = msGetClause(oClientInfo, sParams);
@@ -261,7 +261,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 			
 			if (lCount > 0)
 			{
-				long lSettingsID = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeRpt);
+				long lSettingsID = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 				return Convert.ToInt32((((lCount - 1) / lSettingsID)) + 1);
 			}
 			else
@@ -287,25 +287,25 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 			switch (mlEntityID)
 			{
 				case wfEntityIDs.wfArticle:
-					oHeader.gAddItem("100", "Artikelnr", PublicEnums.wfEnumAligns.wfLeft);
-					oHeader.gAddItem("*", "Kurzbezeichnung", PublicEnums.wfEnumAligns.wfLeft);
+					oHeader.gAddItem("100", "Artikelnr", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
+					oHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
 					break;
 				case wfEntityIDs.wfWPText:
-					oHeader.gAddItem("*", "Textbezeichnung", PublicEnums.wfEnumAligns.wfLeft);
+					oHeader.gAddItem("*", "Textbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
 					break;
 				case wfEntityIDs.wfSupportCases:
-					oHeader.gAddItem("100", "Supportfallnr", PublicEnums.wfEnumAligns.wfLeft);
-					oHeader.gAddItem("*", "Supportfall", PublicEnums.wfEnumAligns.wfLeft);
+					oHeader.gAddItem("100", "Supportfallnr", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
+					oHeader.gAddItem("*", "Supportfall", wfIRptInterface.PublicEnums.wfEnumAligns.wfLeft);
 					break;
 			}
-			oHeader.gAddItem("100", "Durchschnittswert", PublicEnums.wfEnumAligns.wfRight);
+			oHeader.gAddItem("100", "Durchschnittswert", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight);
 			
 			return oHeader;
 		}
 
 		public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
-			int lSettingsID = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeRpt);
+			int lSettingsID = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 			Recordset rs;
 			string sFields = "";
 			string sTables;

@@ -10,7 +10,6 @@ using static dorrador.Sys.Main.Settings;
 using static dorrador.Sys.Main.PublicEnums;
 using static dorrador.Sys.Xml.XmlFunctions;
 using static dorrador.Sys.Data.PublicEnums;
-using static dorrador.Sys.Xml.PublicEnums;
 using static dorrador.Sys.Data.DataTools;
 using static dorrador.Sys.Tools.DataTypeFunctions;
 
@@ -43,7 +42,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             long lCount = glGetDBCount(oClientInfo, msTables, msGetClause(oClientInfo, sParams), "*", nDataSource: wfEnumDataSources.wfDataSourceData);
             if (lCount > 0)
             {
-                long lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.ReportRowCount);
+                long lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
                 return Convert.ToInt32((lCount - 1) / lPageSize + 1);
             }
             else
@@ -109,7 +108,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             Recordset rs;
             int lPageSize;
             string sFields;
-            lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.ReportRowCount);
+            lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 
             string sClause = msGetClause(oClientInfo, sParams);
 
@@ -154,7 +153,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             Recordset rs;
             string sClause = "";
 
-            if (nInfoString == wfEnumRptInfoStrings.DrillDownEntity)
+            if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 sOutValue = gsGetXMLText(sParams, "RptGroupValue", "");
                 rs = grsGetDBRecordset(oClientInfo, "BookingDate,OrderNumber,CustomerNumber,Matchcode", "tdSalesOrders", "tdSalesOrders.OrderID = " + glCInt(sOutValue).ToString(), "", "", nDataSource: wfEnumDataSources.wfDataSourceData);

@@ -9,7 +9,6 @@ using static dorrador.Sys.Main.Settings;
 using static dorrador.Sys.Main.PublicEnums;
 using static dorrador.Sys.Xml.XmlFunctions;
 using static dorrador.Sys.Data.PublicEnums;
-using static dorrador.Sys.Xml.PublicEnums;
 using static dorrador.Sys.Data.DataTools;
 
 namespace dorrador.BusinessTasks.Reporting.WebPortal
@@ -25,7 +24,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 
             if (lCount > 0)
             {
-                long lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.ReportRowCount);
+                long lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
                 return Convert.ToInt32((lCount - 1) / lPageSize + 1);
             }
             else
@@ -78,7 +77,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             string sOrderBy;
             string sFields;
 
-            lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.ReportRowCount);
+            lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             sClause = msGetClause(oClientInfo, sParams);
             sOrderBy = gsGetXMLText(sParams, "cboOrder", "");
             sFields = "tdSalesOrderPos.ProductID, tdSalesOrderPos.ProductNumber, tdSalesOrderPos.Name1, tdSalesOrderPos.BaseUnit";

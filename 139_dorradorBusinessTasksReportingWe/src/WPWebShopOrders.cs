@@ -47,7 +47,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 			{
 				long lPageSize;
 
-				lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.eReport);
+				lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 				// Ceiling division: 250 rows at a page size of 100 gives (249 / 100) + 1 = 3
 				// pages.
@@ -144,7 +144,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 				sSelect = "tdSalesOrders.BookingDate,tdSalesOrders.OrderID AS EntitySalesOrders,tdSalesOrders.OrderNumber,tdSalesOrders.CustomerID AS EntityCustomers,tdSalesOrders.CustomerNumber,tdSalesOrders.Matchcode,(tdSalesOrders.OrderSumGross - tdSalesOrders.TaxSum) AS Netto,tdSalesOrders.TaxSum,tdSalesOrders.OrderSumGross,tdSalesOrders.CurrUnit";
 			}
 
-			lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.eReport);
+			lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			sClause = this.msGetClause(oClientInfo, sParams);
 			sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
 			// Only word characters, spaces, dots, commas and brackets may reach the ORDER BY text;
@@ -175,14 +175,14 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 			return Dictionary.gsTranslate(oClientInfo, "Webshopbestellungen");
 		}
 
-		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
+		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 
 			string sReturn = "";
 			Recordset rs;
 			string sClause = "";
 
-			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.eRptGroupInfo)
+			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
 				sReturn = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
 

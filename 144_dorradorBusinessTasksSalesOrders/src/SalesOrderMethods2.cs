@@ -2762,7 +2762,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 sPosEnterText = StringFunctions.Replace(sPosEnterText, "$2", DataTypeFunctions.gsFormatNumber(oSalesOrder.oMember.get_cProp("OrderSumGross", 0), 2), true);
                 sPosEnterText = StringFunctions.Replace(sPosEnterText, "$4", SysMain.Currencies.gsGetCurrSign(oClientInfo, oSalesOrder.oMember.get_sProp("CurrUnit", "")), true);
 
-                int lTextPos = SysMain.GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesPrePaymentTextPos", "",
+                int lTextPos = SysMain.GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesPrePaymentTextPos", null,
                                                                              oSalesOrder.oMember.get_lProp("DivisionNr", 0));
 
                 // SalesPrePaymentTextPos 3 adds the text as the last position, and 4 prepends it

@@ -179,7 +179,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			if (!frsResult[0].bValue)
 			{
 				if (frsResult[1].lValue == 0) return true;
-				if (oSalesOrder.oMember.get_lProp("OrderState", 0) == 0) oSalesOrder.oMember["DivisionNr"] = frsResult[1].lValue;
+				if (oSalesOrder.oMember.get_lProp("OrderState", 0) == 0) oSalesOrder.oMember.set_Prop("DivisionNr", frsResult[1].lValue);
 				return true;
 			}
 

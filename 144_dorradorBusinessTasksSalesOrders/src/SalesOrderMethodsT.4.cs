@@ -352,7 +352,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   // Only outgoing order types warn, and only when the Sales_StockWarning property
                   // is set and the stock has dropped below its notification level. The warning is
                   // appended but does not fail the save.
-                  if (oType.lWarehouseStock < 0 && GeneralProperties.glGetGeneralProperty(oClientInfo, "Sales_StockWarning", (object)0, 0, 0) != 0 && 0m > DataMethods.gcGetDBValue(oClientInfo, "Stock-StockNotification", "tdProducts", "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString(), 0m, PublicEnums.wfEnumDataSources.wfDataSourceData))
+                  if (oType.lWarehouseStock < 0 && GeneralProperties.glGetGeneralProperty(oClientInfo, "Sales_StockWarning", 0, 0, 0) != 0 && 0m > DataMethods.gcGetDBValue(oClientInfo, "Stock-StockNotification", "tdProducts", "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString(), 0m, PublicEnums.wfEnumDataSources.wfDataSourceData))
                   {
                       string text2 = Dictionary.gsTranslate(oClientInfo, "Position $1 ( $2, $3 ): Meldebestand unterschritten");
                       text2 = StringFunctions.Replace(text2, "$1", DataTypeFunctions.gsCStr(oSalesPos.oMember.get_lProp("PosNumber")), true);

@@ -393,7 +393,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                                     oPosComb.oMember.set_Prop("ValuationPrice", cPrice);
 
-                                    Int32 intInternalRevenue = DataTypeFunctions.glCInt(GeneralProperties.gsGetGeneralPropertyCache(oClientInfo, "Sales_CombinationRevenue", 0));
+                                    Int32 intInternalRevenue = DataTypeFunctions.glCInt(GeneralProperties.gsGetGeneralPropertyCache(oClientInfo, "Sales_CombinationRevenue", "0"));
                                     // Internal revenue is recalculated here only when
                                     // Sales_CombinationRevenue is 0. Other settings are left to
                                     // processing elsewhere.

@@ -424,7 +424,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     if (oPos.oMember.get_lProp("OrderPosID", 0) == 0)
                         oPos.oMember.set_Prop("OrderPosID", RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderPos"));
                     if (oPos.oMember.get_lProp("CombinationsMark", 0) == 1)
-                        mbSetPosCombinationIDs(oClientInfo, oSalesOrder, oPos.oMember.get_lProp("OrderPosID", 0), oPos.Combinations);
+                        mbSetPosCombinationIDs(oClientInfo, oSalesOrder, oPos.oMember.get_lProp("OrderPosID", 0), oPos.Combinations, 0);
                 }
                 if (!bFinal)
                 {
@@ -471,7 +471,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     // Addressen als tdSalesOrderAdditionalAddresses speichern
                     mbSaveAdditionalAddresses(oClientInfo, oSalesOrder);
                     // Attributes als tdAttributesAssignment speichern
-                    mbSaveAttributes(oClientInfo, oSalesOrder);
+                    mbSaveAttributes(oClientInfo, oSalesOrder, null);
                     // Evlt. StockSession anlegen
                     mbCreateStockSession(oClientInfo, oSalesOrder, oOrderType);
                     // Positionen schreiben

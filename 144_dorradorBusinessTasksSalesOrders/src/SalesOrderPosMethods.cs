@@ -1307,7 +1307,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             {
                 // Method 1 keeps the bundle's own product weight. Other methods sum the parts in
                 // kg.
-                int lWeightCalcMethod = DataTypeFunctions.glCInt(Main.GeneralProperties.gsGetGeneralPropertyCache(oClientInfo, "SalesOrders_CalcCombinationsWeight", 0));
+                int lWeightCalcMethod = DataTypeFunctions.glCInt(Main.GeneralProperties.gsGetGeneralPropertyCache(oClientInfo, "SalesOrders_CalcCombinationsWeight", "0"));
                 if (lWeightCalcMethod == 1)
                 {
                     oPos.oMember.set_Prop("Weight", oPos.oMember.get_cProp("BaseProductWeight", 0));
@@ -2532,7 +2532,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             int lOutput;
             int lProcurementTime;
             DateTime dtDeliveryDate = DateTime.MinValue;
-            int lCalc = Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesAddProcurementTime", false, 0, 0);
+            int lCalc = Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesAddProcurementTime", 0, 0, 0);
             if (lCalc == 0)
                 return true;
 
@@ -2682,7 +2682,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             if (DataTypeFunctions.gbDate(dtDelDate))
             {
-                lProcurementTime = Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesCalcDeliveryDateAddDays", false, 0, 0);
+                lProcurementTime = Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesCalcDeliveryDateAddDays", 0, 0, 0);
                 if (lProcurementTime != 0)
                     dtDelDate = dtDelDate.AddDays(lProcurementTime);
 
@@ -2871,7 +2871,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (lProjectID == 0)
                 return true;
 
-            int lFlag = Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "Projects_CostCenterSalesOrders", false, 0, 0);
+            int lFlag = Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "Projects_CostCenterSalesOrders", 0, 0, 0);
             if (lFlag > 0)
             {
                 int lCenter = DataMethods.glGetDBValue(oClientInfo, "CostCenter", "tdProjects", "ProjectID=" + lProjectID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -2886,7 +2886,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
             }
 
-            lFlag = Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "Projects_CostObjectiveSalesOrders", false, 0, 0);
+            lFlag = Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "Projects_CostObjectiveSalesOrders", 0, 0, 0);
             if (lFlag > 0)
             {
                 int lObjective = DataMethods.glGetDBValue(oClientInfo, "CostObjective", "tdProjects", "ProjectID=" + lProjectID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -3000,7 +3000,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         {
             if (oPos.oMember.get_lProp("CombinationsMark", 0) == 1)
             {
-                int lWeightCalcMethod = DataTypeFunctions.glCInt(Main.GeneralProperties.gsGetGeneralPropertyCache(oClientInfo, "SalesOrders_CalcCombinationsWeight", 0));
+                int lWeightCalcMethod = DataTypeFunctions.glCInt(Main.GeneralProperties.gsGetGeneralPropertyCache(oClientInfo, "SalesOrders_CalcCombinationsWeight", "0"));
                 if (lWeightCalcMethod == 1)
                 {
                     oPos.oMember.set_Prop("NetWeight", oPos.oMember.get_cProp("BaseProductNetWeight", 0));

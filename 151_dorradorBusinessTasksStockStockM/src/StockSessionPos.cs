@@ -1103,9 +1103,9 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         var oReservationPos = new dorrador.BusinessTasks.Stock.StockReservation.ReservationPosition();
                         oReservationPos.bLoad(oClientInfo, moProperties.get_lProp("ReservationPosID"));
                         var lResProductID = oReservationPos.oMember.get_lProp("ProductID");
-                        decimal cAssignedAndNotRemoved = oReservationPos.get_cQuantityAssignedAndNotRemoved(oClientInfo);
-                        decimal cAssigned = oReservationPos.get_cQuantityAssigned(oClientInfo);
-                        decimal cQuantityRemoved = oReservationPos.get_cQuantityRemoved(oClientInfo);
+                        decimal cAssignedAndNotRemoved = oReservationPos.cQuantityAssignedAndNotRemoved(oClientInfo);
+                        decimal cAssigned = oReservationPos.cQuantityAssigned(oClientInfo);
+                        decimal cQuantityRemoved = oReservationPos.cQuantityRemoved(oClientInfo);
                         if (lProductID == 0)
                         {
                             oClientInfo.oErrors.bAdd(10035, Dictionary.gsTranslate(oClientInfo, "Sie haben keinen Artikel zu dieser Reservierungsbuchung gewählt."), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
@@ -1136,12 +1136,12 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                                 oReservationPos = new dorrador.BusinessTasks.Stock.StockReservation.ReservationPosition();
                                 oReservationPos.bLoad(oClientInfo, moProperties.get_lProp("ReservationPosID"));
                                 decimal cBaseQuantity = oReservationPos.oMember.get_cProp("BaseQuantity");
-                                cAssignedAndNotRemoved = oReservationPos.get_cQuantityAssignedAndNotRemoved(oClientInfo);
-                                cAssigned = oReservationPos.get_cQuantityAssigned(oClientInfo);
+                                cAssignedAndNotRemoved = oReservationPos.cQuantityAssignedAndNotRemoved(oClientInfo);
+                                cAssigned = oReservationPos.cQuantityAssigned(oClientInfo);
                                 // The reservation is reloaded after gbAssignReservation because
                                 // the assignment changes the assigned and removed quantities that
                                 // the following checks compare against.
-                                if (cBaseQuantity < oReservationPos.get_cQuantityRemoved(oClientInfo) + cnewQuantity - cOldQuantity)
+                                if (cBaseQuantity < oReservationPos.cQuantityRemoved(oClientInfo) + cnewQuantity - cOldQuantity)
                                 {
                                     if (oReservationPos.oMember.get_cProp("BaseQuantity") > cAssignedAndNotRemoved)
                                     {

@@ -194,6 +194,18 @@ namespace dorrador.Sys.Email
         public Collection colTo = new Collection(), colCC = new Collection(), colBCC = new Collection();
         public Collection colMailBody = new Collection(), colAttachments = new Collection(), colPermissionGroups = new Collection();
 
+        /// <summary>Sender, To, CC and BCC addresses in one list.</summary>
+        public System.Collections.Generic.List<EMailAddress> colAllEMailAddresses
+        {
+            get
+            {
+                var col = new System.Collections.Generic.List<EMailAddress> { oFrom };
+                foreach (Collection colPart in new[] { colTo, colCC, colBCC })
+                    foreach (EMailAddress oAddress in colPart) col.Add(oAddress);
+                return col;
+            }
+        }
+
         public string sFrom => oFrom.sEMail;
         public string sFromAlias => oFrom.sEMailAlias;
         public string sTo => msList(colTo, false);

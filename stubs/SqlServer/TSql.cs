@@ -1,7 +1,8 @@
 // Rewrites the T-SQL of the program's statements into PostgreSQL: a small tokenizer builds a tree
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
-// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, @@IDENTITY, N'...', DELETE t, INSERT t, db..name).
+// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, @@IDENTITY, N'...', DELETE t, INSERT t, db..name,
+// UPDATE t ... FROM t a, name = (subquery) in a select list).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
 // becomes "name" to match.
 using System;
@@ -151,9 +152,13 @@ namespace SqlServer
         {
             var sb = new StringBuilder();
             string limit = null;
+            bool bSelectList = false;
             for (int i = 0; i < L.Count; i++)
             {
                 N n = L[i], nx = i + 1 < L.Count ? L[i + 1] : null;
+                if (Is(n, "SELECT")) bSelectList = true; else if (Is(n, "FROM")) bSelectList = false;
+                if (bSelectList && n.K == 'w' && nx?.S == "=" && i + 2 < L.Count && L[i + 2].K == 'g' && (L[i - 1].S == "," || Is(L[i - 1], "SELECT")))
+                { Add(sb, "(" + R(L[i + 2].Kids) + ") AS " + n.S); i += 2; continue; }      // name = (subquery) in a select list
                 if (IsHints(n)) continue;                                                    // t (NOLOCK)
                 if ((Is(n, "WITH") && IsHints(nx)) || (Is(n, "OPTION") && nx?.K == 'g') || (Is(n, "dbo") && nx?.S == ".")) { i++; continue; }
                 if (n.S == "." && nx?.S == ".") continue;                                     // db..name -> db.name (a schema here)

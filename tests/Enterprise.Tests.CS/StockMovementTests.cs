@@ -5,12 +5,14 @@ using dorrador.Sys.DataConnection;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Stock.StockMovement;
+using dorrador.FrontendApp.ASPStockVariants;
+using dorrador.FrontendApp.ASPStockInfo;
 using Xunit;
 using Lock = dorrador.BusinessTasks.Stock.StockLock.StockLock;
 
 // 152 dorrador.BusinessTasks.Stock.StockMovement (with 002's withdrawal by valuation group, reached
 // by the name its tdStockWithDrawalTypes row holds, and 155's valuation) and 155's ProductReOrg
-// server process, on the rows of their sections in db/schema.sql, from the session a successful
+// server process, 013's variant dialogs and 074's answers to the stock-taking page, on the rows of their sections in db/schema.sql, from the session a successful
 // login leaves.
 public class StockMovementTests
 {
@@ -152,11 +154,72 @@ public class StockMovementTests
             int lItem = 0;
             while (!bEnd)
                 Assert.True(ServerProcess.gbProcessItems(oClientInfo, "ProductReOrg", ref bEnd, ref lItem));
+            Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, "ProductReOrg", false));
         }
         finally
         {
             DataMethods2.glDBUpdate(oClientInfo, "tdProducts", "RevenueBase=0", "ProductID=9521");
         }
         Assert.Equal(3m, DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", "ProductID=9521 AND DivisionNr=0 AND VariantID=0", 0m));
+    }
+
+    [Fact]
+    public void VariantActivationDialogIsAMatrixOfTheProductsDimensionValues()
+    {
+        int lType = 0;
+        string sHtml = VariantDialog.gsWriteVariantActivationDialog(goSession(), 9561, ref lType);
+        Assert.Equal(1, lType);
+        // The first dimension's values are the columns, the second's the rows, one checkbox a
+        // combination.
+        foreach (string sValue in new[] { ">rot<", ">blau<", "&nbsp;S<", "&nbsp;M<", "ID=chk1-11_2-22", "ID=chk1-12_2-21" }) Assert.Contains(sValue, sHtml);
+    }
+
+    [Fact]
+    public void PostedStockDialogBecomesVariantQuantities()
+    {
+        var oClientInfo = goSession();
+        var oDialog = new dorrador.Sys.Xml.XmlDocument();
+        Assert.True(oDialog.loadXML("<Call><Params><DlgParams><txt1-11_2-22>2</txt1-11_2-22><txt1-12_2-21>0</txt1-12_2-21><txtStockAll>9</txtStockAll>" +
+            "<txtXMLValue>&lt;Pos&gt;&lt;ProductID&gt;9561&lt;/ProductID&gt;&lt;Quantity&gt;0&lt;/Quantity&gt;&lt;Configs&gt;&lt;/Configs&gt;&lt;/Pos&gt;</txtXMLValue></DlgParams></Params></Call>"));
+        var oResult = new dorrador.Sys.Xml.XmlDocument();
+        Assert.True(oResult.loadXML(VariantDialog.gsStockDialog2XML(oClientInfo, oDialog)));
+        Assert.Equal("2", oResult.selectSingleNode("//QuantitySelected").text);
+        Assert.Equal(StockVariantID(oClientInfo), oResult.selectSingleNode("//Variant/VariantID").text);
+        Assert.Single(oResult.selectNodes("//Variant"));
+    }
+
+    static string StockVariantID(ClientInfo oClientInfo) =>
+        dorrador.BusinessTasks.Stock.StockVariants.StockVariant.glGetVariantID(oClientInfo, 9561, "1-11_2-22").ToString();
+
+    [Fact]
+    public void ProductInfoAnswersTheStockTakingPageFromItsQuery()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBUpdate(oClientInfo, "tdProductStockInfo", "MainWarehouse=9521", "ProductID=9521 AND DivisionNr=0 AND VariantID=0");
+        string sXml = StockInfoProduct.gsXMLProductInfo(oClientInfo, new System.Web.HttpRequest("", "http://127.0.0.1/StockInfo.aspx", "ProductID=9521"));
+        Assert.Contains("<Unit>Stk</Unit>", sXml);
+        Assert.Contains("<HasVariants>0</HasVariants>", sXml);
+        Assert.Contains("<IsStock>-1</IsStock>", sXml);
+        Assert.Equal("", StockInfoProduct.gsXMLProductInfo(oClientInfo, new System.Web.HttpRequest("", "http://127.0.0.1/StockInfo.aspx", "ProductID=1")));
+    }
+
+    [Fact]
+    public void StockCheckServerProcessRebuildsTheStockFromTheJournals()
+    {
+        var oClientInfo = goPrepare(9521);
+        Assert.True(gbBook(oClientInfo, 95214, 1, 9521, 9521, 10m, 2m));
+        Assert.True(gbBook(oClientInfo, 95215, 2, 9521, 9521, 4m, 0m));
+        DataMethods2.glDBUpdate(oClientInfo, "tdStockWarehouses", "WarehouseQuantity=99", "WarehouseID=9521");
+        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='StockCheck'");
+
+        int lCount = 0;
+        Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "StockCheck", "", ref lCount));
+        bool bEnd = false;
+        int lItem = 0;
+        while (!bEnd)
+            Assert.True(ServerProcess.gbProcessItems(oClientInfo, "StockCheck", ref bEnd, ref lItem));
+        Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, "StockCheck", false));
+        Assert.Equal(6m, gcStock(oClientInfo, 9521, 9521));
+        Assert.True(StockCheck.gbCheckStock(oClientInfo));
     }
 }

@@ -94,6 +94,47 @@ Public Class CMSTests
         Assert.True(rs.EOF)
     End Sub
 
+    Private Shared Function goPostDynamicForm(ByVal sName As String) As ASPCMSInfo
+        Dim oInfo = goCMSInfo()
+        For Each asField In {({"FormSiteTypeClass19", "4"}), ({"cmdSaveRecord", "OK"}), ({"DynForm_Name", sName}), ({"DynForm_EMail", "anna@example.org"}), ({"DynForm_Message", "Bitte anrufen"})}
+            oInfo.colFormParameter.Add(New ASPCMSParameter(asField(0), {asField(1)}), asField(0))
+        Next
+        ASPCMSMain.gsGetPage(oInfo, 6, 1)
+        Return oInfo
+    End Function
+
+    <Fact>
+    Public Sub DynamicFormAddInSavesTheSubmittedFormIntoItsTable()
+        DataMethods2.glDBExecute(goSession(), "DELETE FROM tdCMSContactRequests")
+        goPostDynamicForm("Anna Muster")
+        Dim rs = DataMethods.grsGetDBRecordset(goSession(), "Name,EMail,Message", "tdCMSContactRequests")
+        Assert.False(rs.EOF)
+        Assert.Equal("Anna Muster", rs("Name").sValue)
+        Assert.Equal("Bitte anrufen", rs("Message").sValue)
+    End Sub
+
+    <Fact>
+    Public Sub DynamicFormWithoutAMandatoryFieldSavesNothingAndNamesTheField()
+        DataMethods2.glDBExecute(goSession(), "DELETE FROM tdCMSContactRequests WHERE Name IS NULL OR Name=''")
+        Dim lBefore = DataMethods.glGetDBCount(goSession(), "tdCMSContactRequests")
+        Dim oInfo = goPostDynamicForm("")
+        Assert.Equal("Name", oInfo.oCMSInfos.sProp("DynForm_ErrorText", ""))
+        Assert.Equal(lBefore, DataMethods.glGetDBCount(goSession(), "tdCMSContactRequests"))
+    End Sub
+
+    <Fact>
+    Public Sub SiteTypeBecomesADesignerMemberTypeAndItsDeleteEventRemovesIt()
+        Dim oClientInfo = goSession()
+        Assert.True(dorrador.FrontendApp.CMS.ASPCMSTools.CMSSiteType.bAdd(oClientInfo, 4))
+        Assert.Equal("Suche", DataMethods.gsGetDBValue(oClientInfo, "MemberTypeDesc", "tdPrintFormsMemberTypes", "MemberTypeID=1004 AND DesignType=1"))
+        ' The actions of every class (0) and of the search class (29).
+        Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsActions", "MemberTypeID=1004 AND DesignType=1"))
+
+        Assert.True(dorrador.Sys.Main.SysEvents.gbRaiseBeforeEvent(oClientInfo, "CMSSiteTypes", "Delete", "4"))
+        Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsMemberTypes", "MemberTypeID=1004"))
+        Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdPrintFormsActions", "MemberTypeID=1004"))
+    End Sub
+
     <Fact>
     Public Sub UnknownSiteIsAnError()
         Assert.Throws(Of dorrador.Sys.Tools.wfAppException)(Function() ASPCMSMain.gsGetPage(goCMSInfo(), 999, 1))

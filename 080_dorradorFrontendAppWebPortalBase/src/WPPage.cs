@@ -1,0 +1,161 @@
+using System;
+using dorrador.Sys.Data;
+using dorrador.Sys.Tools;
+
+namespace dorrador.FrontendApp.WebPortal.Base
+{
+    /// <summary>
+    /// A portal page (row of tdWPPages): makes its elements by the assembly and class of their
+    /// type (tdWPElementTypes) and draws them in the order of ElementIndex, children inside their
+    /// parents. Served by the web start as Portal.aspx?ClientID=..&amp;PortalID=..&amp;PageID=..;
+    /// a posted form first runs every element's command.
+    /// </summary>
+    public class WPPage : System.Web.UI.Page
+    {
+        public int lCurrentPageID;
+        public PortalInfo oPortalInfo;
+
+        public bool bInit(PortalInfo oPortalInfo, int lPageID)
+        {
+            this.oPortalInfo = oPortalInfo;
+            lCurrentPageID = lPageID;
+            return DataMethods.gbDBExistsPQ(oPortalInfo.oClientInfo, "PageID", "tdWPPages", "PageID=@PageID AND PortalID=@PortalID",
+                mParams(lPageID, oPortalInfo.lPortalID));
+        }
+
+        static QueryParams mParams(int lPageID, int lPortalID)
+        {
+            var oParams = new QueryParams("PageID", lPageID);
+            oParams.AddParamInt("PortalID", lPortalID);
+            return oParams;
+        }
+
+        /// <summary>Makes the element of a row of tdWPElements; null when its type can't be made.</summary>
+        public WPElement goCreateElement(int lElementID)
+        {
+            FastRecordset frs = DataMethods.gfrsGetFastRecordsetPQ(oPortalInfo.oClientInfo, "E.ElementName,T.AssemblyName,T.ClassName",
+                "tdWPElements E INNER JOIN tdWPElementTypes T ON T.ElementTypeID=E.ElementTypeID", "E.ElementID=@ElementID",
+                new QueryParams("ElementID", lElementID));
+            if (frs == null || frs.EOF) return null;
+            WPElement oElement;
+            try
+            {
+                oElement = BasicFunctions.CreateObject(frs[1].sValue, frs[2].sValue) as WPElement;
+            }
+            catch (Exception ex)
+            {
+                oPortalInfo.oClientInfo.oErrors.bAdd(ex.Message);
+                return null;
+            }
+            if (oElement == null) return null;
+            oElement.bInit(oPortalInfo, this, lElementID, frs[0].sValue);
+            return oElement;
+        }
+
+        public bool bDrawElement(FastString osHTML, int lElementID)
+        {
+            WPElement oElement = goCreateElement(lElementID);
+            if (oElement == null) return false;
+            return oElement.bDraw(osHTML);
+        }
+
+        /// <summary>Draws the allowed elements of this page under a parent (0: the page's top level).</summary>
+        public bool bDrawElements(FastString osHTML, int lParentElement)
+        {
+            bool bOK = true;
+            foreach (int lElementID in mlaGetElements(lParentElement))
+                if (WPElement.gbElementIsAllowed(oPortalInfo, lElementID) && !bDrawElement(osHTML, lElementID)) bOK = false;
+            return bOK;
+        }
+
+        int[] mlaGetElements(int lParentElement)
+        {
+            var oParams = mParams(lCurrentPageID, oPortalInfo.lPortalID);
+            oParams.AddParamInt("ParentElement", lParentElement);
+            string sClause = lParentElement == 0 ? "PageID=@PageID AND ParentElement=0" : "ParentElement=@ParentElement";
+            FastRecordset frs = DataMethods.gfrsGetFastRecordsetPQ(oPortalInfo.oClientInfo, "ElementID", "tdWPElements", sClause, oParams, "", "ElementIndex,ElementID");
+            var la = new System.Collections.Generic.List<int>();
+            while (frs != null && !frs.EOF)
+            {
+                la.Add(frs[0].lValue);
+                frs.MoveNext();
+            }
+            return la.ToArray();
+        }
+
+        /// <summary>Runs the command of every element of the page (a posted form), children included.</summary>
+        public bool bExecuteCommands(int lParentElement = 0)
+        {
+            bool bOK = true;
+            foreach (int lElementID in mlaGetElements(lParentElement))
+            {
+                WPElement oElement = goCreateElement(lElementID);
+                if (oElement != null && !oElement.bExecuteCmd()) bOK = false;
+                if (!bExecuteCommands(lElementID)) bOK = false;
+            }
+            return bOK;
+        }
+
+        /// <summary>The whole page: its elements, then the scripts they asked for in the head and at the body's end.</summary>
+        public bool bDrawPage(FastString osHTML)
+        {
+            var osBody = new FastString();
+            bool bOK = bDrawElements(osBody, 0);
+            string sInfo = Toolfunctions.gsGetWebPortalParam(oPortalInfo, "InfoText");
+            osHTML.bAppend("<!DOCTYPE html>\r\n<html><head><meta charset=\"utf-8\" /><title>");
+            osHTML.bAppend(System.Web.HttpUtility.HtmlEncode(Toolfunctions.gsGetPageText(oPortalInfo, lCurrentPageID, "PageDesc", false)));
+            osHTML.bAppend("</title>");
+            foreach (string sInclude in oPortalInfo.CollectionHeaderScriptIncldues) osHTML.bAppend(msInclude(sInclude));
+            osHTML.bAppend("</head><body>");
+            if (!string.IsNullOrEmpty(sInfo))
+            {
+                osHTML.bAppend("<div class=\"wfInfoText\">" + System.Web.HttpUtility.HtmlEncode(sInfo) + "</div>");
+                Toolfunctions.gbSetWebPortalParam(oPortalInfo, "InfoText", "");
+            }
+            osHTML.bAppend(osBody.sString);
+            foreach (string sInclude in oPortalInfo.CollectionBodyEndScriptIncldues) osHTML.bAppend(msInclude(sInclude));
+            osHTML.bAppend("</body></html>");
+            return bOK;
+        }
+
+        static string msInclude(string sInclude)
+        {
+            if (sInclude.EndsWith(".css", StringComparison.OrdinalIgnoreCase))
+                return "<link rel=\"stylesheet\" href=\"" + sInclude + "\" />";
+            return "<script type=\"text/javascript\" src=\"" + sInclude + "\"></script>";
+        }
+
+        protected override void OnLoad(EventArgs e)
+        {
+            string sClientID = Request.QueryString["ClientID"] ?? Request.Form["ClientID"];
+            ClientInfo oClientInfo = string.IsNullOrEmpty(sClientID) ? null : ClientLogin.goGetClientInfo(sClientID, DataTypeFunctions.gsCStr(Application["AppName"]));
+            Response.ContentType = "text/html";
+            Response.Charset = "utf-8";
+            if (oClientInfo == null)
+            {
+                Response.StatusCode = 403;
+                Response.Write("ERROR;");
+                return;
+            }
+            oClientInfo.sWebPageRoot = DataTypeFunctions.gsCStr(Application["WebPageRoot"]);
+            var oInfo = new PortalInfo(oClientInfo, DataTypeFunctions.glCInt(Request.QueryString["PortalID"]), Request);
+            if (!bInit(oInfo, DataTypeFunctions.glCInt(Request.QueryString["PageID"])))
+            {
+                Response.StatusCode = 404;
+                return;
+            }
+            if (Request.HttpMethod == "POST")
+            {
+                bExecuteCommands();
+                if (!string.IsNullOrEmpty(oInfo.sRedirectLink))
+                {
+                    Response.Redirect(oInfo.sRedirectLink, false);
+                    return;
+                }
+            }
+            var osHTML = new FastString();
+            bDrawPage(osHTML);
+            Response.Write(osHTML.sString);
+        }
+    }
+}

@@ -1,0 +1,50 @@
+Imports System.Data
+Imports Xunit
+Imports dorrador.Sys.Data
+Imports dorrador.Sys.DataConnection
+Imports dorrador.BusinessTasks.Resources
+
+' 121 dorrador.BusinessTasks.Resources and 052 Manufacturing.Workprocesses on the database that
+' db/setup.sh prepares (their section in db/schema.sql), from the session a successful login leaves.
+Public Class ResourcesTests
+
+    Private Const sClientID As String = "wf00000000-0000-0000-0000-000000000001"
+
+    Private Shared Function goSession() As ClientInfo
+        Using cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise")
+            cnn.Open()
+            Dim cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn)
+            Dim oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40)
+            oParam.Value = sClientID
+            cmd.Parameters.Add(oParam)
+            cmd.ExecuteNonQuery()
+        End Using
+        Return ClientLogin.goGetClientInfo(sClientID, "")
+    End Function
+
+    <Fact>
+    Public Sub PlanningBooksAllocationsAndRefusesOverlaps()
+        Dim oClientInfo = goSession()
+        Dim dtDay As New Date(2031, 3, 4)
+        Dim lPlanningID = ToolFunctions.glCreatePlanning(oClientInfo, "Montage", 0, -1, dtDay.AddHours(8), dtDay.AddHours(16))
+        Assert.True(lPlanningID > 0)
+
+        Assert.Equal(1, ToolFunctions.glAddPlanningAllocation(oClientInfo, lPlanningID, 7, dtDay.AddHours(8), dtDay.AddHours(10)))
+        ' Touching ends do not collide; an overlap is refused with 0 and a message.
+        Assert.Equal(2, ToolFunctions.glAddPlanningAllocation(oClientInfo, lPlanningID, 7, dtDay.AddHours(10), dtDay.AddHours(12)))
+        Assert.Equal(0, ToolFunctions.glAddPlanningAllocation(oClientInfo, lPlanningID, 7, dtDay.AddHours(9), dtDay.AddHours(11)))
+        Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdResourcePlanningAllocation", "PlanningID=" & lPlanningID))
+
+        Dim oPlanning As New Planning
+        Assert.True(oPlanning.bInit(oClientInfo, lPlanningID))
+        Assert.Equal("Montage", DataMethods.gsGetDBValue(oClientInfo, "PlanningDesc", "tdResourcePlannings", "PlanningID=" & lPlanningID, ""))
+    End Sub
+
+    <Fact>
+    Public Sub WorkProcessUsageListsTheComponentPositions()
+        Dim oClientInfo = goSession()
+        Assert.Equal("930101$!$Gehäuse", dorrador.BusinessTasks.Manufacturing.Workprocesses.Functions.msCheckWorkProcessUsage(oClientInfo, 9351))
+        Assert.Equal("", dorrador.BusinessTasks.Manufacturing.Workprocesses.Functions.msCheckWorkProcessUsage(oClientInfo, 9352))
+    End Sub
+
+End Class
