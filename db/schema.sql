@@ -1569,3 +1569,7 @@ ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS ComponentID integer NOT NULL
 CREATE TABLE IF NOT EXISTS tsDoubleCheckFields (EntityID integer, FieldName varchar(100), PRIMARY KEY (EntityID, FieldName));
 INSERT INTO tdComponents (ComponentID, DescriptionText) VALUES (9301, 'Gehäuse') ON CONFLICT DO NOTHING;
 INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentID) VALUES (930101, 3, 9351, 9301) ON CONFLICT DO NOTHING;
+-- 051 WorkCenters: a work center with its resource.
+CREATE TABLE IF NOT EXISTS tdWorkcenters (WorkcenterID integer PRIMARY KEY, WorkCenterNumber varchar(50), Name1 varchar(100),
+  ResourceID integer NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0, CreationDate timestamp, CreationUser varchar(50));
+INSERT INTO tdWorkcenters (WorkcenterID, WorkCenterNumber, Name1, ResourceID) VALUES (9361, 'AP-1', 'Drehbank', 7) ON CONFLICT DO NOTHING;

@@ -27,7 +27,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
         }
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.ErrorString)
+            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoNoData)
             {
                 // Without an address the report shows this error; the clause then also matches no
                 // rows.
@@ -40,7 +40,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
             clsRptHeader oRptHeader = new clsRptHeader();
 
             oRptHeader.gAddItem("150", "Gutschein");
-            oRptHeader.gAddItem("80", "Wert", PublicEnums.wfEnumAligns.qrpAlignRight);
+            oRptHeader.gAddItem("80", "Wert", PublicEnums.wfEnumAligns.wfAlignRight);
             oRptHeader.gAddItem("40", "Wkz");
             oRptHeader.gAddItem("*", "Nummer");
             oRptHeader.gAddItem("80", "Datum");
@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
             string sSelect, sTables, sClause, sSortBy;
-            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.ReportPage);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             sSelect = "CouponDesc, CouponValue, tdCoupons.CurrUnit, CouponNumber, UseDate, tdContacts.Matchcode";
             sTables = msGetTables(oClientInfo, sParams);
@@ -84,7 +84,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
             lPageCount = DataMethods.glGetDBCount(oClientInfo, "tdCouponNumbers", msGetClause(oClientInfo, sParams));
             if (lPageCount > 0)
             {
-                int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.ReportPage);
+                int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 lPageCount = (lPageCount - 1) / lPageSize + 1;
             }
             return lPageCount;

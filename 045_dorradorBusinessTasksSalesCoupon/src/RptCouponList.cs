@@ -29,7 +29,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 
 		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
-			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfDescription_2)
+			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoNoData)
 			{
 				// The second description line prompts for a voucher only while none is chosen;
 				// otherwise it stays empty.

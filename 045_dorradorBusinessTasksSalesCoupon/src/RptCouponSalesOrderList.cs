@@ -209,7 +209,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 		{
 			// When rights are reported as missing and no voucher has been chosen, the message asks
 			// the user to choose one. Every other case gives an empty string.
-			if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfInfoStringNotEnoughRights)
+			if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoNoData)
 
 			{
 				if (XmlFunctions.gsGetXMLText(sParams, "txtCouponID").bIsNullOrEmpty())

@@ -29,7 +29,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfInfoStringNotEnoughRights)
+            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoNoData)
             {
                 if (XmlFunctions.gsGetXMLText(sParams, "txtCouponID").bIsNullOrEmpty())
                     return Dictionary.gsTranslate(oClientInfo, "Bitte wählen Sie einen Gutschein aus!");

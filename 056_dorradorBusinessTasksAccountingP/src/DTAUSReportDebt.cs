@@ -4,8 +4,6 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Data;
 
 using dorrador.Sys.Xml;
-using dorrador.Sys.Win;
-using dorrador.Sys.Win.Controls;
 using dorrador.Sys.Tools;
 
 using dorrador.BusinessTasks;

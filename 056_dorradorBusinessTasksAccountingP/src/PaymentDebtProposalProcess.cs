@@ -1,6 +1,5 @@
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.SysExceptions;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 

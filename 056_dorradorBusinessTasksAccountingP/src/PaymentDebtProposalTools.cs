@@ -6,7 +6,6 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Permissions;
 using dorrador.BusinessTasks.Accounting.PaymentSEPA;
-using dorrador.Sys.Tools.BaseNumberDependant;
 
 using dorrador.BusinessTasks.OpenItems.TransferAccounting.FMS;
 namespace dorrador.BusinessTasks.Accounting.PaymentProposal

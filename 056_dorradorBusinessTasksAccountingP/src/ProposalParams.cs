@@ -2,8 +2,7 @@ using System;
 using System.Windows.Forms;
 
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
-using dorrador.Sys.Data.Objects;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;

@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 using dorrador.BusinessTasks.Accounting.Balance;

@@ -5,7 +5,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools; //StringFunctions
 using dorrador.BusinessTasks.Accounting.Main;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Accounting.Tools {
 

@@ -43,6 +43,14 @@ Public Class ProductUnit
 		Return True
 	End Function
 
+	''' <summary>
+	''' As above for a price (bPrice): a price per base unit times the unit's conversion is the
+	''' price per that unit, so a stock price per base unit is scaled the same way.
+	''' </summary>
+	Public Shared Function gbConvertToBaseUnit(ByVal oClientInfo As Sys.Data.ClientInfo, ByVal cValue As Decimal, ByVal sUnit As String, ByVal lProductID As Integer, ByRef cResult As Decimal, ByRef sBaseUnit As String, ByRef cConversion As Decimal, ByRef nDecimals As Integer, ByVal bPrice As Boolean) As Boolean
+		Return gbConvertToBaseUnit(oClientInfo, cValue, sUnit, lProductID, cResult, sBaseUnit, cConversion, nDecimals)
+	End Function
+
 	Public Shared Function gbConvertToBaseUnit(ByVal oClientInfo As Sys.Data.ClientInfo, ByVal cQuantity As Decimal, ByVal sUnit As String, ByVal lProductID As Integer, ByRef cResult As Decimal, ByRef sBaseUnit As String, ByRef cConversion As Decimal) As Boolean
 		Return gbConvertToBaseUnit(oClientInfo, cQuantity, sUnit, lProductID, cResult, sBaseUnit, cConversion, 0)
 	End Function

@@ -101,6 +101,37 @@ Namespace Global.dorrador.FrontendSystem.Calendar
         Public Function glDaysInMonth() As Integer
             Return Date.DaysInMonth(mlYear, mlMonth)
         End Function
+
+        ' What the month shows ("plannings;" or "tasks;"), set by the CMS calendar (030).
+        Public DisplayMode As String = ""
+
+        ' The month as an HTML table, weeks as rows from Monday (with the week number first when
+        ' bWithWeeks). Each day cell holds the day number between $DayDescStart$ and $DayDescEnd$
+        ' (bDayMarks); the table, week and day cells carry the marks $MonthTableStyle$,
+        ' $TDCalendarWeekStyle$, width=$sFieldWidth$ height=$sFieldHeight$ that the caller replaces.
+        Public Function sHTML(ByVal oClientInfo As ClientInfo, ByVal lMonth As Integer, ByVal lYear As Integer, ByVal dtSelected As Object, ByVal bWithWeeks As Boolean, ByVal sReserved As String, ByVal sResourceID As String, ByVal bDayMarks As Boolean) As String
+            Dim o As New dorrador.Sys.Tools.FastString
+            Dim dtDay As New Date(lYear, lMonth, 1)
+            o.bAppend("<TABLE $MonthTableStyle$><TR>")
+            If bWithWeeks Then o.bAppend("<TD $TDCalendarWeekStyle$>" & mlWeek(dtDay) & "</TD>")
+            For i As Integer = 1 To (CInt(dtDay.DayOfWeek) + 6) Mod 7
+                o.bAppend("<TD width=$sFieldWidth$ height=$sFieldHeight$></TD>")
+            Next
+            Do While dtDay.Month = lMonth
+                If dtDay.DayOfWeek = DayOfWeek.Monday AndAlso dtDay.Day > 1 Then
+                    o.bAppend("</TR><TR>")
+                    If bWithWeeks Then o.bAppend("<TD $TDCalendarWeekStyle$>" & mlWeek(dtDay) & "</TD>")
+                End If
+                o.bAppend("<TD width=$sFieldWidth$ height=$sFieldHeight$>" & If(bDayMarks, "$DayDescStart$" & dtDay.Day & "$DayDescEnd$", CStr(dtDay.Day)) & "</TD>")
+                dtDay = dtDay.AddDays(1)
+            Loop
+            o.bAppend("</TR></TABLE>")
+            Return o.sString
+        End Function
+
+        Private Shared Function mlWeek(ByVal dtDay As Date) As Integer
+            Return CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(dtDay, CalendarWeekRule.FirstFourDayWeek, DayOfWeek.Monday)
+        End Function
     End Class
 
 End Namespace

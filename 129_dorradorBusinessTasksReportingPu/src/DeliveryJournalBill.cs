@@ -120,13 +120,13 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			{
 				// Rows in another currency get OrderSum and OrderSumGross replaced by converted
 				// values, so every amount in the page is in the currency named in the caption.
-				if (rstTemp2.Fields["hiddenCurrUnit"].sValue != sCurrency)
+				if (rstTemp2.get_Fields("hiddenCurrUnit").sValue != sCurrency)
 				{
 					double dblCurrRate;
-					if (DataTypeFunctions.IsDBNull(rstTemp2.Fields["hiddenCurrRate"].Value) == true) dblCurrRate = 0;
-					else dblCurrRate = rstTemp2.Fields["hiddenCurrRate"].dValue;
-					rstTemp2.Fields["OrderSum"].Value = Main.Currencies.gcCurrConvert(oClientInfo, rstTemp2.Fields["OrderSum"].cValue, rstTemp2.Fields["BookingDate"].dtValue, rstTemp2.Fields["hiddenCurrUnit"].sValue, dblCurrRate, sCurrency);
-					rstTemp2.Fields["OrderSumGross"].Value = Main.Currencies.gcCurrConvert(oClientInfo, rstTemp2.Fields["OrderSumGross"].cValue, rstTemp2.Fields["BookingDate"].dtValue, rstTemp2.Fields["hiddenCurrUnit"].sValue, dblCurrRate, sCurrency);
+					if (DataTypeFunctions.IsDBNull(rstTemp2.get_Fields("hiddenCurrRate").Value) == true) dblCurrRate = 0;
+					else dblCurrRate = rstTemp2.get_Fields("hiddenCurrRate").dValue;
+					rstTemp2.get_Fields("OrderSum").Value = Main.Currencies.gcCurrConvert(oClientInfo, rstTemp2.get_Fields("OrderSum").cValue, rstTemp2.get_Fields("BookingDate").dtValue, rstTemp2.get_Fields("hiddenCurrUnit").sValue, dblCurrRate, sCurrency);
+					rstTemp2.get_Fields("OrderSumGross").Value = Main.Currencies.gcCurrConvert(oClientInfo, rstTemp2.get_Fields("OrderSumGross").cValue, rstTemp2.get_Fields("BookingDate").dtValue, rstTemp2.get_Fields("hiddenCurrUnit").sValue, dblCurrRate, sCurrency);
 				}
 				rstTemp2.MoveNext();
 			}
@@ -157,19 +157,19 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			{
 				// Orders already in the chosen currency are added unchanged; only the others go
 				// through conversion at their own booking date and stored rate.
-				if (rstTemp.Fields["CurrUnit"].sValue == sCurrency)
+				if (rstTemp.get_Fields("CurrUnit").sValue == sCurrency)
 				{
-					cSum += rstTemp.Fields["OrderSum"].cValue;
-					cVatSum += rstTemp.Fields["OrderSumGross"].cValue;
+					cSum += rstTemp.get_Fields("OrderSum").cValue;
+					cVatSum += rstTemp.get_Fields("OrderSumGross").cValue;
 				}
 				else
 				{
 					// A NULL stored rate is passed as 0 to gcCurrConvert, the same as in the row
 					// loop, so footer totals are built the same way as the shown row amounts.
-					if (DataTypeFunctions.IsDBNull(rstTemp.Fields["CurrRate"].Value) == true) dblCurrRate = 0;
-					else dblCurrRate = rstTemp.Fields["CurrRate"].dValue;
-					cSum += Main.Currencies.gcCurrConvert(oClientInfo, rstTemp.Fields["OrderSum"].cValue, rstTemp.Fields["BookingDate"].dtValue, rstTemp.Fields["CurrUnit"].sValue, dblCurrRate, sCurrency);
-					cVatSum += Main.Currencies.gcCurrConvert(oClientInfo, rstTemp.Fields["OrderSumGross"].cValue, rstTemp.Fields["BookingDate"].dtValue, rstTemp.Fields["CurrUnit"].sValue, dblCurrRate, sCurrency);
+					if (DataTypeFunctions.IsDBNull(rstTemp.get_Fields("CurrRate").Value) == true) dblCurrRate = 0;
+					else dblCurrRate = rstTemp.get_Fields("CurrRate").dValue;
+					cSum += Main.Currencies.gcCurrConvert(oClientInfo, rstTemp.get_Fields("OrderSum").cValue, rstTemp.get_Fields("BookingDate").dtValue, rstTemp.get_Fields("CurrUnit").sValue, dblCurrRate, sCurrency);
+					cVatSum += Main.Currencies.gcCurrConvert(oClientInfo, rstTemp.get_Fields("OrderSumGross").cValue, rstTemp.get_Fields("BookingDate").dtValue, rstTemp.get_Fields("CurrUnit").sValue, dblCurrRate, sCurrency);
 				}
 				rstTemp.MoveNext();
 			}
@@ -213,7 +213,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
 			rstTemp = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
 
-			lCount = DataTypeFunctions.glCInt(rstTemp.Fields[0].Value);
+			lCount = DataTypeFunctions.glCInt(rstTemp.get_Fields(0).Value);
 			if (lCount > 0)
 			{
 				lPageSize = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);

@@ -146,8 +146,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 				// loop must stay under the same condition that added them to the SELECT.
 				while (!rs.EOF)
 				{
-					rs.Fields["CompQuantity"].Value = mcCompare(rs.Fields["SumQuantity"].cValue, rs.Fields["SumQuantityBudget"].cValue, sCompareMode);
-					rs.Fields["CompTurnover"].Value = mcCompare(rs.Fields["SumTurnover"].cValue, rs.Fields["SumTurnoverBudget"].cValue, sCompareMode);
+					rs.get_Fields("CompQuantity").Value = mcCompare(rs.get_Fields("SumQuantity").cValue, rs.get_Fields("SumQuantityBudget").cValue, sCompareMode);
+					rs.get_Fields("CompTurnover").Value = mcCompare(rs.get_Fields("SumTurnover").cValue, rs.get_Fields("SumTurnoverBudget").cValue, sCompareMode);
 					rs.MoveNext();
 				}
 				// Callers get the recordset positioned at the first row again after the loop has
@@ -206,22 +206,22 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			// the header always has quantity columns.
 			if (mbQuantity(oClientInfo) == true)
 			{
-				oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSum.Fields["SumQuantity"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
+				oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSum.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
 				if (sCompareValues != "0")
 				{
-					oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSumComp.Fields["SumQuantity"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
+					oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSumComp.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
 					// A percent cell is added only when a compare mode is set, matching the
 					// optional "%" header columns.
 					if (sCompareMode != "0")
-						oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(mcCompare(rsSum.Fields["SumQuantity"].cValue, rsSumComp.Fields["SumQuantity"].cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
+						oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(mcCompare(rsSum.get_Fields("SumQuantity").cValue, rsSumComp.get_Fields("SumQuantity").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
 				}
 			}
-			oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSum.Fields["SumTurnover"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
+			oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSum.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
 			if (sCompareValues != "0")
 			{
-				oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSumComp.Fields["SumTurnover"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
+				oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(rsSumComp.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
 				if (sCompareMode != "0")
-					oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(mcCompare(rsSum.Fields["SumTurnover"].cValue, rsSumComp.Fields["SumTurnover"].cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
+					oRptFooter.gAddItem(Sys.Tools.StringFunctions.Format(mcCompare(rsSum.get_Fields("SumTurnover").cValue, rsSumComp.get_Fields("SumTurnover").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
 			}
 			return oRptFooter;
 		}

@@ -6,6 +6,7 @@ using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
+using dorrador.Sys.Tools;
 using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.Reminders
@@ -53,7 +54,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
                 rs=DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
                 // The first row is read without an EOF check, so a batch ID with no row depends on
                 // how the recordset reacts to reading an empty result.
-                String ret = rs.Fields["BatchDesc"].sValue;
+                String ret = rs.get_Fields("BatchDesc").sValue;
                 return ret;
             }
             else
@@ -81,7 +82,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
                 oHeader.gAddItem("50", "Betrag", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignRight);
                 // The contact column carries the entity flag so that it pairs with the
                 // "EntityContacts" ID column in the body query.
-                oHeader.gAddItem("100", "Ansprechpartner", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "", clsRptHeader.wfEnumRptHeaderItemFlags.wfConRptHeaderItemEntityContacts);
+                oHeader.gAddItem("100", "Ansprechpartner", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "", 0);
 
                 //Wenn Stapel bereits verarbeitet sind, dann weitere Spalten anzeigen
                 if (XmlFunctions.gsGetXMLText(sParams, "cboBatchState", "") == "1")
@@ -89,11 +90,11 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
                     oHeader.gAddItem("100", "EMail", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
                     // SendDate is flagged as UTC, so the stored value is treated as UTC for
                     // display.
-                    oHeader.gAddItem("150", "Gesendet", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "SendDate", clsRptHeader.wfEnumRptHeaderItemFlags.wfConRptHeaderItemDateTimeUTC);
+                    oHeader.gAddItem("150", "Gesendet", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "SendDate", 0);
                 }
 
-                oHeader.gAddItem("100", "Vertretername", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "", clsRptHeader.wfEnumRptHeaderItemFlags.wfConRptHeaderItemEntityContacts);
-                oHeader.gAddItem("100", "Vertreternummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "", clsRptHeader.wfEnumRptHeaderItemFlags.wfConRptHeaderItemEntityContacts);
+                oHeader.gAddItem("100", "Vertretername", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "", 0);
+                oHeader.gAddItem("100", "Vertreternummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "", 0);
             }
             oHeader.gbTranslateDescriptions(oClientInfo);
             return oHeader;
@@ -225,7 +226,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
                 }
                 sSQL += " WHERE " + msGetClause(oClientInfo, sParams);
                 Recordset rs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
-                iEntries = rs.Fields["Anzahl"].lValue;
+                iEntries = rs.get_Fields("Anzahl").lValue;
             }
             // The page count rounds up, for example 101 entries at 50 per page gives
             // ((101-1)/50)+1 = 3, and 0 entries gives 0.

@@ -32,7 +32,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
                         msGetTables(oClientInfo, sParams), "r.ReminderID=" + DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue")), "", "",
                         Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (!rs.EOF)
-                    sCaption = rs.Fields["CustomerNumber"].sValue + ", " + rs.Fields["Matchcode"].sValue;
+                    sCaption = rs.get_Fields("CustomerNumber").sValue + ", " + rs.get_Fields("Matchcode").sValue;
                 return sCaption;
             }
             else
@@ -84,14 +84,14 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
             while (!rs.EOF)
             {
                 // A non-zero CreateReminder shows "x"; a zero shows blank.
-                if (rs.Fields["hiddenCreateReminder"].lValue == 0)
-                    rs.Fields["CreateRem"].Value = "";
+                if (rs.get_Fields("hiddenCreateReminder").lValue == 0)
+                    rs.get_Fields("CreateRem").Value = "";
                 else
-                    rs.Fields["CreateRem"].Value = "x";
-                if (rs.Fields["hiddenWaitState"].lValue == 0)
-                    rs.Fields["WaitSt"].Value = "";
+                    rs.get_Fields("CreateRem").Value = "x";
+                if (rs.get_Fields("hiddenWaitState").lValue == 0)
+                    rs.get_Fields("WaitSt").Value = "";
                 else
-                    rs.Fields["WaitSt"].Value = "!";
+                    rs.get_Fields("WaitSt").Value = "!";
                 rs.MoveNext();
             }
             return rs;
@@ -115,7 +115,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
             sSQL = "SELECT Count(*) AS Anzahl FROM " + msGetTables(oClientInfo, sParams);
             sSQL += " WHERE " + msGetClause(oClientInfo, sParams);
             Recordset rs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
-            iEntries = rs.Fields["Anzahl"].lValue;
+            iEntries = rs.get_Fields("Anzahl").lValue;
 
             if (iEntries > 0)
                 return ((iEntries - 1) / iPageSize) + 1;

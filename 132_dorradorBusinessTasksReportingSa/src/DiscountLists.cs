@@ -28,9 +28,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 				Recordset rstHelp = DataMethods.grsGetDBRecordset(oClientInfo, "DiscountListDesc,DiscountListType,ValidFrom,ValidTo, ExternalDiscount", "tdDiscountLists", "DiscountListID=" + lDiscountList, "", "", DataSources.wfExternalDB2);
 				string sDiscountList = DataMethods.gsGetDBValue(oClientInfo, "DiscountListDesc", "tdDiscountLists", "DiscountListID=" + lDiscountList, "", DataSources.wfExternalDB2);
 				sInfoString = Dictionary.gsTranslate(oClientInfo, "Rabattliste: $1");
-				sInfoString = StringFunctions.Replace(sInfoString, "$1", rstHelp.Fields["DiscountListDesc"].sValue);
+				sInfoString = StringFunctions.Replace(sInfoString, "$1", rstHelp.get_Fields("DiscountListDesc").sValue);
 				
-				switch (rstHelp.Fields["ExternalDiscount"].lValue)
+				switch (rstHelp.get_Fields("ExternalDiscount").lValue)
 				{
 					case -1:
 						sInfoString += Dictionary.gsTranslate(oClientInfo, "<BR> Rabatte ausweisen");
@@ -40,25 +40,25 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 						sInfoString += Dictionary.gsTranslate(oClientInfo, "<BR> Rabatte nicht ausweisen");
 						break;
 				}
-				if (!DataTypeFunctions.IsDBNull(rstHelp.Fields["ValidFrom"].Value))
+				if (!DataTypeFunctions.IsDBNull(rstHelp.get_Fields("ValidFrom").Value))
 				{
-					if (rstHelp.Fields["DiscountListType"].lValue == 1)
+					if (rstHelp.get_Fields("DiscountListType").lValue == 1)
 						sInfoString += Dictionary.gsTranslate(oClientInfo, "<BR> $2: Gültig von $1");
 					else
 						sInfoString += Dictionary.gsTranslate(oClientInfo, "<BR> Gültig von $1");
-					sInfoString = StringFunctions.Replace(sInfoString, "$1", rstHelp.Fields["ValidFrom"].sValue);
+					sInfoString = StringFunctions.Replace(sInfoString, "$1", rstHelp.get_Fields("ValidFrom").sValue);
 				}
-				if (DataTypeFunctions.IsDBNull(rstHelp.Fields["ValidFrom"].Value) && !DataTypeFunctions.IsDBNull(rstHelp.Fields["ValidTo"].Value))
+				if (DataTypeFunctions.IsDBNull(rstHelp.get_Fields("ValidFrom").Value) && !DataTypeFunctions.IsDBNull(rstHelp.get_Fields("ValidTo").Value))
 				{
-					if (rstHelp.Fields["DiscountListType"].lValue == 1)
+					if (rstHelp.get_Fields("DiscountListType").lValue == 1)
 						sInfoString += Dictionary.gsTranslate(oClientInfo, "<BR> $2: Gültig ");
 					else
 						sInfoString += Dictionary.gsTranslate(oClientInfo, "<BR> Gültig ");
 				}
-				if (!DataTypeFunctions.IsDBNull(rstHelp.Fields["ValidTo"].Value))
+				if (!DataTypeFunctions.IsDBNull(rstHelp.get_Fields("ValidTo").Value))
 				{
 					sInfoString += " " + Dictionary.gsTranslate(oClientInfo, "bis $1");
-					sInfoString = StringFunctions.Replace(sInfoString, "$1", rstHelp.Fields["ValidTo"].sValue);
+					sInfoString = StringFunctions.Replace(sInfoString, "$1", rstHelp.get_Fields("ValidTo").sValue);
 				}
 				sInfoString = StringFunctions.Replace(sInfoString, "$2", Dictionary.gsTranslate(oClientInfo, "Aktionsrabattliste"));
 
@@ -120,10 +120,10 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
 			while (!rstData.EOF)
 			{
-				if (rstData.Fields["Quantity"].cValue == 0)
-					rstData.Fields["Quantity"].Value = null;
+				if (rstData.get_Fields("Quantity").cValue == 0)
+					rstData.get_Fields("Quantity").Value = null;
 				else
-					rstData.Fields["Quantity"].Value = rstData.Fields["HIDDENQuantity"].cValue.gsFormatNumber(2);
+					rstData.get_Fields("Quantity").Value = rstData.get_Fields("HIDDENQuantity").cValue.gsFormatNumber(2);
 				bool bInternalLanguage = sInternalLanguage == rstData.get_Item("HiddenLanguage").sValue;
 				sProductComment = "";
 				if (!bInternalLanguage && !DataTypeFunctions.IsNull(rstData.get_Item("HIDDENPDName1").Value))
@@ -133,19 +133,19 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 						sProductComment += "; " + rstData.get_Item("HIDDENPDName2").sValue;
 				}
 
-				else if (!rstData.Fields["HIDDENName1"].Value.IsDBNull())
+				else if (!rstData.get_Fields("HIDDENName1").Value.IsDBNull())
 				{
-					sProductComment = rstData.Fields["HIDDENName1"].sValue;
-					if (!rstData.Fields["HIDDENName2"].Value.IsDBNull())
-						sProductComment += "; " + rstData.Fields["HIDDENName2"].sValue;
+					sProductComment = rstData.get_Fields("HIDDENName1").sValue;
+					if (!rstData.get_Fields("HIDDENName2").Value.IsDBNull())
+						sProductComment += "; " + rstData.get_Fields("HIDDENName2").sValue;
 				}
 				else
-					sProductComment = rstData.Fields["HIDDENMatchCode"].sValue;
-				if (!rstData.Fields["HIDDENVariantDesc"].Value.IsDBNull())
-					sProductComment += " - " + rstData.Fields["HIDDENVariantDesc"].sValue;
-				rstData.Fields["ProductName"].Value = sProductComment;
+					sProductComment = rstData.get_Fields("HIDDENMatchCode").sValue;
+				if (!rstData.get_Fields("HIDDENVariantDesc").Value.IsDBNull())
+					sProductComment += " - " + rstData.get_Fields("HIDDENVariantDesc").sValue;
+				rstData.get_Fields("ProductName").Value = sProductComment;
 
-				rstData.Fields["Discount"].Value = Currencies.gsCurrFormat(oClientInfo, rstData.Fields["HIDDENDiscount"].cValue, Convert.ToString(2), -1) + " %";
+				rstData.get_Fields("Discount").Value = Currencies.gsCurrFormat(oClientInfo, rstData.get_Fields("HIDDENDiscount").cValue, Convert.ToString(2), -1) + " %";
 					
 				rstData.MoveNext();
 			}

@@ -67,25 +67,25 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
 			while (!rstData.EOF)
 			{
-				switch (rstData.Fields["DiscountListType"].lValue)
+				switch (rstData.get_Fields("DiscountListType").lValue)
 				{
 					case 0:
-						rstData.Fields["DiscountListType"].Value = Dictionary.gsTranslate(oClientInfo, "Standard");
+						rstData.get_Fields("DiscountListType").Value = Dictionary.gsTranslate(oClientInfo, "Standard");
 						break;
 					case 1:
-						rstData.Fields["DiscountListType"].Value = Dictionary.gsTranslate(oClientInfo, "Aktion");
+						rstData.get_Fields("DiscountListType").Value = Dictionary.gsTranslate(oClientInfo, "Aktion");
 						break;
 				}
-				if (!DataTypeFunctions.IsDBNull(rstData.Fields["HIDDENActionDiscountList"].Value))
-					rstData.Fields["ActionDiscountList"].Value = DataMethods.gsGetDBValue(oClientInfo, "DiscountListDesc", "tdDiscountLists" , "DiscountListID="+rstData.Fields["HIDDENActionDiscountList"].lValue.ToString(),"",DataSources.wfExternalDB2);
+				if (!DataTypeFunctions.IsDBNull(rstData.get_Fields("HIDDENActionDiscountList").Value))
+					rstData.get_Fields("ActionDiscountList").Value = DataMethods.gsGetDBValue(oClientInfo, "DiscountListDesc", "tdDiscountLists" , "DiscountListID="+rstData.get_Fields("HIDDENActionDiscountList").lValue.ToString(),"",DataSources.wfExternalDB2);
 
-				switch (rstData.Fields["ExternalDiscount"].lValue)
+				switch (rstData.get_Fields("ExternalDiscount").lValue)
 				{
 					case -1:
-						rstData.Fields["ExternalDiscount"].Value = Dictionary.gsTranslate(oClientInfo, "Ausweisen");
+						rstData.get_Fields("ExternalDiscount").Value = Dictionary.gsTranslate(oClientInfo, "Ausweisen");
 						break;
 					case 0:
-						rstData.Fields["ExternalDiscount"].Value = Dictionary.gsTranslate(oClientInfo, "Nicht ausweisen");
+						rstData.get_Fields("ExternalDiscount").Value = Dictionary.gsTranslate(oClientInfo, "Nicht ausweisen");
 						break;
 				}
 				if (rstData.get_Item("HIDDENInActive").bValue)

@@ -65,30 +65,30 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
           "PriceListID=" + lPriceListID.ToString(), "", wfEnumDataSources.wfDataSourceData);
 
         sInfoText = Dictionary.gsTranslateUserLanguage(oClientInfo, "Preisliste: $1", sLanguage);
-        sInfoText = StringFunctions.Replace(sInfoText, "$1", rs.Fields["PriceListDesc"].sValue,true);
+        sInfoText = StringFunctions.Replace(sInfoText, "$1", rs.get_Fields("PriceListDesc").sValue,true);
 
-        if (rs.Fields["ValidFrom"].Value != DBNull.Value)
+        if (rs.get_Fields("ValidFrom").Value != DBNull.Value)
         {
-          if (rs.Fields["PriceListType"].lValue == 1)
+          if (rs.get_Fields("PriceListType").lValue == 1)
             sInfoText += "<br> " + Dictionary.gsTranslateUserLanguage(oClientInfo, "$2: Gültig von $1", sLanguage);
           else
             sInfoText += "<br> " + Dictionary.gsTranslateUserLanguage(oClientInfo, "Gültig von $1", sLanguage);
-          sInfoText = StringFunctions.Replace(sInfoText, "$1", rs.Fields["ValidFrom"].sValue,true);
+          sInfoText = StringFunctions.Replace(sInfoText, "$1", rs.get_Fields("ValidFrom").sValue,true);
         }
 
-        if (rs.Fields["ValidFrom"].Value == DBNull.Value &&
-            rs.Fields["ValidTo"].Value != DBNull.Value)
+        if (rs.get_Fields("ValidFrom").Value == DBNull.Value &&
+            rs.get_Fields("ValidTo").Value != DBNull.Value)
         {
-          if (rs.Fields["PriceListType"].lValue == 1)
+          if (rs.get_Fields("PriceListType").lValue == 1)
             sInfoText += "<br> " + Dictionary.gsTranslateUserLanguage(oClientInfo, "$2: Gültig", sLanguage);
           else
             sInfoText += "<br> " + Dictionary.gsTranslateUserLanguage(oClientInfo, "Gültig", sLanguage);
         }
 
-        if (rs.Fields["ValidTo"].Value != DBNull.Value)
+        if (rs.get_Fields("ValidTo").Value != DBNull.Value)
         {
           sInfoText += " " + Dictionary.gsTranslateUserLanguage(oClientInfo, "bis", sLanguage);
-          sInfoText += " " + rs.Fields["ValidTo"].sValue;
+          sInfoText += " " + rs.get_Fields("ValidTo").sValue;
         }
 
         sInfoText = StringFunctions.Replace(sInfoText, "$2", Dictionary.gsTranslateUserLanguage(oClientInfo, "Aktionspreisliste", sLanguage),true);
@@ -242,10 +242,10 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
       {
         if (bWWS == true)
         {
-          if (rs.Fields["HiddenQuantity"].cValue == 0)
-            rs.Fields["Quantity"].Value = null;
+          if (rs.get_Fields("HiddenQuantity").cValue == 0)
+            rs.get_Fields("Quantity").Value = null;
           else
-            rs.Fields["Quantity"].Value = DataTypeFunctions.gsFormatNumber(rs.Fields["HIDDENQuantity"].cValue, rs.Fields["HIDDENPriceDecimals"].nValue);
+            rs.get_Fields("Quantity").Value = DataTypeFunctions.gsFormatNumber(rs.get_Fields("HIDDENQuantity").cValue, rs.get_Fields("HIDDENPriceDecimals").nValue);
         }
 
         bIsIntarnLanguage = (sInternalLanguage == rs[("HiddenLanguage")].sValue);
@@ -259,26 +259,26 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
         }
         else
         {
-          if (DataTypeFunctions.IsDBNull(rs.Fields["HIDDENName1"].Value)==false)
+          if (DataTypeFunctions.IsDBNull(rs.get_Fields("HIDDENName1").Value)==false)
           {
-            sQty = rs.Fields["HIDDENName1"].sValue;
-            if (DataTypeFunctions.IsDBNull(rs.Fields["HIDDENName2"].Value)==false)
-              sQty = sQty + "; " + rs.Fields["HIDDENName2"].sValue;
+            sQty = rs.get_Fields("HIDDENName1").sValue;
+            if (DataTypeFunctions.IsDBNull(rs.get_Fields("HIDDENName2").Value)==false)
+              sQty = sQty + "; " + rs.get_Fields("HIDDENName2").sValue;
           }
           else
-            sQty = rs.Fields["HIDDENMatchCode"].sValue;
+            sQty = rs.get_Fields("HIDDENMatchCode").sValue;
 
         }
 
-        if (DataTypeFunctions.IsDBNull(rs.Fields["HIDDENVariantDesc"].Value)==false)
-          sQty = sQty + " - " + rs.Fields["HIDDENVariantDesc"].sValue;
+        if (DataTypeFunctions.IsDBNull(rs.get_Fields("HIDDENVariantDesc").Value)==false)
+          sQty = sQty + " - " + rs.get_Fields("HIDDENVariantDesc").sValue;
 
-        rs.Fields["ProductName"].Value =  sQty;
+        rs.get_Fields("ProductName").Value =  sQty;
 
         rs[("Unit")].Value =  Dictionary.gsTranslateUserLanguage(oClientInfo, rs[("Unit")].sValue, sLanguage);
 
         if (rs[("HIDDENPriceDecimals")].lValue < 0)
-          rs.Fields["Price"].Value = Currencies.gsCurrFormat(oClientInfo, rs.Fields["HIDDENPrice"].cValue, rs.Fields["CurrUnit"].sValue, -1);
+          rs.get_Fields("Price").Value = Currencies.gsCurrFormat(oClientInfo, rs.get_Fields("HIDDENPrice").cValue, rs.get_Fields("CurrUnit").sValue, -1);
         else
           rs[("Price")].Value =  DataTypeFunctions.gsFormatNumber(rs[("HIDDENPrice")].cValue, rs[("HIDDENPriceDecimals")].lValue);
 

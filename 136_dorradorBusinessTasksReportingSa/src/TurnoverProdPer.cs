@@ -222,9 +222,9 @@ public class TurnoverProdPer : IRptInterface
 			// the rows.
 			while (!rs.EOF)
 			{
-				rs.Fields["CompQuantity"].Value = mcCompare(rs.Fields["SumQuantity"].cValue, rs.Fields["SumQuantityBudget"].cValue, sCompareMode);
-				rs.Fields["CompTurnover"].Value = mcCompare(rs.Fields["SumTurnover"].cValue, rs.Fields["SumTurnoverBudget"].cValue, sCompareMode);
-				rs.Fields["CompRevenue"].Value = mcCompare(rs.Fields["SumRevenue"].cValue, rs.Fields["SumRevenueBudget"].cValue, sCompareMode);
+				rs.get_Fields("CompQuantity").Value = mcCompare(rs.get_Fields("SumQuantity").cValue, rs.get_Fields("SumQuantityBudget").cValue, sCompareMode);
+				rs.get_Fields("CompTurnover").Value = mcCompare(rs.get_Fields("SumTurnover").cValue, rs.get_Fields("SumTurnoverBudget").cValue, sCompareMode);
+				rs.get_Fields("CompRevenue").Value = mcCompare(rs.get_Fields("SumRevenue").cValue, rs.get_Fields("SumRevenueBudget").cValue, sCompareMode);
 				rs.MoveNext();
 			}
 			rs.MoveFirst();
@@ -287,30 +287,30 @@ public class TurnoverProdPer : IRptInterface
 		oObjF.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 		oObjF.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 		// Quantity
-		oObjF.gAddItem(rsRes.Fields["SumQuantity"].cValue.Format("#,##0.####"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
+		oObjF.gAddItem(rsRes.get_Fields("SumQuantity").cValue.Format("#,##0.####"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 		if (sCompare != "0")
 		{
-			oObjF.gAddItem(rsResBudget.Fields["SumQuantity"].cValue.Format("#,##0.####"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
+			oObjF.gAddItem(rsResBudget.get_Fields("SumQuantity").cValue.Format("#,##0.####"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 			if (sCompareMode != "0")
-				oObjF.gAddItem(mcCompare(rsRes.Fields["SumQuantity"].cValue, rsResBudget.Fields["SumQuantity"].cValue, sCompareMode).Format("#,##0.####"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
+				oObjF.gAddItem(mcCompare(rsRes.get_Fields("SumQuantity").cValue, rsResBudget.get_Fields("SumQuantity").cValue, sCompareMode).Format("#,##0.####"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 		}
 		// Turnover
-		oObjF.gAddItem(rsRes.Fields["SumTurnover"].cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
+		oObjF.gAddItem(rsRes.get_Fields("SumTurnover").cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 		if (sCompare != "0")
 		{
-			oObjF.gAddItem(rsResBudget.Fields["SumTurnover"].cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
+			oObjF.gAddItem(rsResBudget.get_Fields("SumTurnover").cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 			if (sCompareMode != "0")
-				oObjF.gAddItem(mcCompare(rsRes.Fields["SumTurnover"].cValue, rsResBudget.Fields["SumTurnover"].cValue, sCompareMode).Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
+				oObjF.gAddItem(mcCompare(rsRes.get_Fields("SumTurnover").cValue, rsResBudget.get_Fields("SumTurnover").cValue, sCompareMode).Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 		}
 		// Revenue 
 		if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
 		{
-			oObjF.gAddItem(rsRes.Fields["SumRevenue"].cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
+			oObjF.gAddItem(rsRes.get_Fields("SumRevenue").cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 			if (sCompare != "0")
 			{
-				oObjF.gAddItem(rsResBudget.Fields["SumRevenue"].cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
+				oObjF.gAddItem(rsResBudget.get_Fields("SumRevenue").cValue.Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 				if (sCompareMode != "0")
-					oObjF.gAddItem(mcCompare(rsRes.Fields["SumRevenue"].cValue, rsResBudget.Fields["SumRevenue"].cValue, sCompareMode).Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
+					oObjF.gAddItem(mcCompare(rsRes.get_Fields("SumRevenue").cValue, rsResBudget.get_Fields("SumRevenue").cValue, sCompareMode).Format("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 			}
 		}
 

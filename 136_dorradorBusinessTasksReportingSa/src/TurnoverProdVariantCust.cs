@@ -106,11 +106,11 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			// aus Summenfelder füllen
 			oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
 			oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
-			oRptFooter.gAddItem(StringFunctions.Format(oRs.Fields["SumQuantity"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
-			oRptFooter.gAddItem(StringFunctions.Format(oRs.Fields["SumTurnover"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
+			oRptFooter.gAddItem(StringFunctions.Format(oRs.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
+			oRptFooter.gAddItem(StringFunctions.Format(oRs.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
 			// hier Permission-Abfrage für den Footer, je nachdem ob der User Sicht auf die Spalte hat.
 			if (Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-				oRptFooter.gAddItem(StringFunctions.Format(oRs.Fields["SumRevenue"].cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
+				oRptFooter.gAddItem(StringFunctions.Format(oRs.get_Fields("SumRevenue").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.lRight);
 
 			return oRptFooter;
 		}

@@ -72,9 +72,9 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             sHeader.gAddItem("80", "Hauptlieferant Bestellnummer", I.PublicEnums.wfEnumAligns.wfAlignLeft);
 	    sHeader.gAddItem("*", "Kurzbezeichnung", I.PublicEnums.wfEnumAligns.wfAlignLeft);
 	    // These columns are delivered in the data, but their header text is hidden by the flag.
-	    sHeader.gAddItem("190", "Kurzbez.(Zusatz)", I.PublicEnums.wfEnumAligns.wfAlignLeft, "", (int)I.PublicEnums.wfEnumRptHeaderFlags.wfRptHideHeader);
-	    sHeader.gAddItem("80", "Art.Gr.", I.PublicEnums.wfEnumAligns.wfAlignLeft, "", (int)I.PublicEnums.wfEnumRptHeaderFlags.wfRptHideHeader);
-	    sHeader.gAddItem("100", "Art.Gr.Bez", I.PublicEnums.wfEnumAligns.wfAlignLeft, "", (int)I.PublicEnums.wfEnumRptHeaderFlags.wfRptHideHeader);
+	    sHeader.gAddItem("190", "Kurzbez.(Zusatz)", I.PublicEnums.wfEnumAligns.wfAlignLeft, "", (int)I.PublicEnums.wfEnumStyles.wfStyleHidden);
+	    sHeader.gAddItem("80", "Art.Gr.", I.PublicEnums.wfEnumAligns.wfAlignLeft, "", (int)I.PublicEnums.wfEnumStyles.wfStyleHidden);
+	    sHeader.gAddItem("100", "Art.Gr.Bez", I.PublicEnums.wfEnumAligns.wfAlignLeft, "", (int)I.PublicEnums.wfEnumStyles.wfStyleHidden);
         if(MF.XmlFunctions.gsGetXMLText(sParams, "chkShowBalanceSystem", "") == "-1")
 		    sHeader.gAddItem("60", "Buchbestand", I.PublicEnums.wfEnumAligns.wfAlignRight);
 	    sHeader.gAddItem("60", "Istbestand", I.PublicEnums.wfEnumAligns.wfAlignRight);
@@ -82,7 +82,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
 
         // Appends the product attribute columns to the header and fills msAttrFields and
         // msAttrTables for the body query.
-        ReportingTools.gAddAttributeColumns(oClientInfo, (int)wfEnumAttributeGroups.wfagProducts, sHeader, true, "tdProducts.ProductID", ref msAttrFields, ref msAttrTables);
+        ReportingTools.gAddAttributeColumns(oClientInfo, 2000, sHeader, true, "tdProducts.ProductID", ref msAttrFields, ref msAttrTables);
 
         // Header captions are stored untranslated and translated here in one pass.
         sHeader.gbTranslateDescriptions(oClientInfo, "", "*");

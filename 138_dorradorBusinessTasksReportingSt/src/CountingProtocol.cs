@@ -57,19 +57,19 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
 
             oClsRptHeader.gAddItem("80", "Artikel", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "");
             oClsRptHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "");
-            oClsRptHeader.gAddItem("80", "HSt-Nr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall);
+            oClsRptHeader.gAddItem("80", "HSt-Nr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
             // This column has to match the BalanceSystem field added to the body only under the
             // same condition, or columns shift.
             if (dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkShowBalanceSystem", "") == "-1")
                 oClsRptHeader.gAddItem("60", "Buchbestand", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "");
             oClsRptHeader.gAddItem("60", "Istbestand", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "");
             oClsRptHeader.gAddItem("30", "ME", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "");
-            oClsRptHeader.gAddItem("120", "Erfasst durch", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall);
-            oClsRptHeader.gAddItem("120", "Erfasst am", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall | PublicEnums.wfEnumHeaderItemStyles.wfStyleItalic);
+            oClsRptHeader.gAddItem("120", "Erfasst durch", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
+            oClsRptHeader.gAddItem("120", "Erfasst am", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
             // Values are shown with two to four decimals, for example 12.5 as 12.50 and 1.23456 as
             // 1.2346.
-            var oclsRptHeaderItem = oClsRptHeader.goAddItem("120", "Buchwert", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight,  "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall); oclsRptHeaderItem.sNumberFormat = "0.00##";
-            oclsRptHeaderItem= oClsRptHeader.goAddItem("120", "Erfasster Wert", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", PublicEnums.wfEnumHeaderItemStyles.wfStyleSmall | PublicEnums.wfEnumHeaderItemStyles.wfStyleUnderline); oclsRptHeaderItem.sNumberFormat = "0.00##";
+            var oclsRptHeaderItem = oClsRptHeader.goAddItem("120", "Buchwert", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight,  "", 0); oclsRptHeaderItem.sNumberFormat = "0.00##";
+            oclsRptHeaderItem= oClsRptHeader.goAddItem("120", "Erfasster Wert", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0); oclsRptHeaderItem.sNumberFormat = "0.00##";
 
             //Kanale zum programmieren...
             dorrador.Sys.Tools.DynamicObject oParams = new dorrador.Sys.Tools.DynamicObject();

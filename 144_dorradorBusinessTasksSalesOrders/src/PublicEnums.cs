@@ -24,6 +24,41 @@ namespace dorrador.BusinessTasks.Sales.Orders
             wfSalesPosDiscountCalcTypeRefPos = 3
         }
 
+        /// <summary>
+        /// The same DiscountCalcType values under the names some callers use.
+        /// </summary>
+        public enum wfEnumSalesDiscountCalcTypes
+        {
+            wfSalesDiscountCalcTypeHeaderSum = wfEnumSalesPosDiscountCalcType.wfSalesPosDiscountCalcTypeSum,
+            wfSalesDiscountCalcTypeOrderSum = wfEnumSalesPosDiscountCalcType.wfSalesPosDiscountCalcTypeAll,
+            wfSalesDiscountCalcTypePosSum = wfEnumSalesPosDiscountCalcType.wfSalesPosDiscountCalcTypePos,
+            wfSalesDiscountCalcTypePlusMinusPosSum = wfEnumSalesPosDiscountCalcType.wfSalesPosDiscountCalcTypeRefPos
+        }
+
+        /// <summary>
+        /// |RevenueStat| of an order type: 2 keeps the turnover as revenue.
+        /// </summary>
+        public enum wfEnumSalesOrderStatisticRevenueStats
+        {
+            wfSalesRevenueStatKeep = 2
+        }
+
+        /// <summary>
+        /// tdProductProducts.RelationType.
+        /// </summary>
+        public enum wfEnumProductProductsRelationTypes
+        {
+            wfProductProdRelTypeMandatory = 1
+        }
+
+        /// <summary>
+        /// tdSalesOrders.OrderState (0 open, 2 printed: both still editable).
+        /// </summary>
+        public enum wfEnumSalesPosStates
+        {
+            wfSalesStatePrinted = 2
+        }
+
         public enum wfEnumSalesPosDiscountType
         {
             wfSalesPosDiscountTypeSum = 0,
@@ -40,7 +75,22 @@ namespace dorrador.BusinessTasks.Sales.Orders
             wfSalesPosFlagReferenceSum = 2,
             wfSalesPosFlagPrePaymentPos = 4,
             wfSalesPosFlagShipmentPos = 8,
-            wfSalesPosFlagMandatoryProduct = 16
+            wfSalesPosFlagMandatoryProduct = 16,
+            wfSalesPosFlagCreditNotePos = 32,
+            wfSalesPosFlagShowAdditional = 64,
+            wfSalesPosFlagResetSurchargeBatch = 128,
+            wfSalesPosFlagValuatePriceEachUnit = 256
+        }
+
+        /// <summary>
+        /// The same PositionFlags bits under the names some callers use.
+        /// </summary>
+        public enum wfEnumPositionFlags
+        {
+            wfPositionFlagShipmentCosts = wfEnumSalesPosFlags.wfSalesPosFlagShipmentPos,
+            wfPositionFlagShowAdditional = wfEnumSalesPosFlags.wfSalesPosFlagShowAdditional,
+            wfPositionFlagResetSurchargeBatch = wfEnumSalesPosFlags.wfSalesPosFlagResetSurchargeBatch,
+            wfPositionFlagValuatePriceEachUnit = wfEnumSalesPosFlags.wfSalesPosFlagValuatePriceEachUnit
         }
 
         /// <summary>
@@ -55,7 +105,92 @@ namespace dorrador.BusinessTasks.Sales.Orders
             wfSalesPosTypeSum = 5,
             wfSalesPosTypePagebreak = 6,
             wfSalesPosTypeGrouptitle = 7,
-            wfSalesPosTypeAdditional = 8
+            wfSalesPosTypeAdditional = 8,
+            // The names the callers use: a header opens a group (group title), a discount or
+            // surcharge is the surcharge position (its DiscountType tells which), "text only" and
+            // "unknown" are the first type that carries no goods.
+            wfSalesPosTypeHeader = wfSalesPosTypeGrouptitle,
+            wfSalesPosTypeDiscount = wfSalesPosTypeAdditional,
+            wfSalesPosTypeTextOnly = wfSalesPosTypeText,
+            wfSalesPosTypeUnknown = wfSalesPosTypeText,
+            wfSalesPosTypeCalcItem = wfSalesPosTypeManual,
+            clngPosType_Article = wfSalesPosTypeProduct,
+            clngPosType_CalculatedPrice = wfSalesPosTypeAlternative,
+            clngPosType_Text = wfSalesPosTypeText,
+            clngPosType_Subtotal = wfSalesPosTypeSum,
+            clngPosType_Special = wfSalesPosTypeAdditional
+        }
+
+        /// <summary>
+        /// DiscountType of a surcharge position: 0 is a discount (closes its group).
+        /// </summary>
+        public enum wfEnumSalesDiscountTypes
+        {
+            clngDiscountType_Standard = 0,
+            wfSalesDiscountTypeSurcharge = 1
+        }
+
+        /// <summary>
+        /// DiscountCalcType beyond those of wfEnumSalesPosDiscountCalcType.
+        /// </summary>
+        public enum wfEnumSalesDiscountCalctypes
+        {
+            wfSalesDiscountPosPercentNeg = 4
+        }
+
+        /// <summary>
+        /// StateInput / StateOutput of an order type.
+        /// </summary>
+        public enum wfEnumSalesStates
+        {
+            wfSalesStateOffer = 1,
+            wfSalesStateOrderConfirmation = 2,
+            wfSalesStateInventoryIssueWarehouse = 3,
+            wfSalesStateSalesQuery = 5,
+            wfSalesStateSalesQueryConfirmedForClient = 6,
+            wfSalesStatePurchaseOrderForClient = 7,
+            wfSalesStateSalesQueryConfirmed = 8
+        }
+
+        /// <summary>
+        /// tdSalesOrderTypes.DirectPayment / tdCollectionTypes.DirectPayment.
+        /// </summary>
+        public enum wfEnumSignState
+        {
+            Unspecified = 0,
+            Pos = 1
+        }
+
+        /// <summary>
+        /// Where a shipment-cost request comes from.
+        /// </summary>
+        public enum wfEnumShippingInfoSources
+        {
+            wfShippingCostsWebShop = 1
+        }
+
+        /// <summary>
+        /// The SalesAddProcurementTime setting (0 off).
+        /// </summary>
+        public enum wfEnumCalcProcurementTime
+        {
+            wfCalcProcurementTimeNewPositions = 1
+        }
+
+        /// <summary>
+        /// tdDimensions.DimensionType (3 charge, as the SQL of the variant info names it).
+        /// </summary>
+        public enum wfEnumDimensionTypes
+        {
+            DimensionTypeCharge = 3
+        }
+
+        /// <summary>
+        /// CombinationsMark of a position or component (1 bill of materials).
+        /// </summary>
+        public enum wfEnumSalesCombinationMark
+        {
+            wfSalesCombinationNamePlaceholder = 2
         }
     }
 }

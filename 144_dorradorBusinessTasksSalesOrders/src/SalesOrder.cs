@@ -807,8 +807,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     lPosType = oPos.oMember.get_lProp("PosType", 0);
                     sPosNumber = oPos.oMember.get_sProp("PosNumber", "");
-                    if ((lPosType == (int)wfEnumPosTypes.clngPosType_Article || lPosType == (int)wfEnumPosTypes.clngPosType_Subtotal ||
-                        lPosType == (int)wfEnumPosTypes.clngPosType_Special || (lPosType == (int)wfEnumPosTypes.clngPosType_CalculatedPrice & bNumberAlternativePos)) && 
+                    if ((lPosType == (int)PublicEnums.wfEnumSalesPosTypes.clngPosType_Article || lPosType == (int)PublicEnums.wfEnumSalesPosTypes.clngPosType_Subtotal ||
+                        lPosType == (int)PublicEnums.wfEnumSalesPosTypes.clngPosType_Special || (lPosType == (int)PublicEnums.wfEnumSalesPosTypes.clngPosType_CalculatedPrice & bNumberAlternativePos)) && 
                         sPosNumber.bIsNotNullOrEmpty())
                     {
                         sInitialPosNumber = sPosNumber;
@@ -859,19 +859,19 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
 
                 //Möglicher Nachfolger eines Rabattes?
-                if (oInitialPos.oMember.get_lProp("PosType", 0) == (int)wfEnumPosTypes.clngPosType_Special && oInitialPos.oMember.get_lProp("DiscountType", 0) == (int)wfEnumDiscountTypes.clngDiscountType_Standard)
+                if (oInitialPos.oMember.get_lProp("PosType", 0) == (int)PublicEnums.wfEnumSalesPosTypes.clngPosType_Special && oInitialPos.oMember.get_lProp("DiscountType", 0) == (int)PublicEnums.wfEnumSalesDiscountTypes.clngDiscountType_Standard)
                 {
                     for (i = lCount - 1; i >= 0; i += -1)
                     {
                         oPos = Positions[i];
                         if (oPos.oMember.get_lProp("PosDeleted", 0) == 0)
                         {
-                            if (oPos.oMember.get_lProp("PosType", 0) == (int)wfEnumPosTypes.clngPosType_Special && oPos.oMember.get_lProp("DiscountType", 0) == (int)wfEnumDiscountTypes.clngDiscountType_Standard)
+                            if (oPos.oMember.get_lProp("PosType", 0) == (int)PublicEnums.wfEnumSalesPosTypes.clngPosType_Special && oPos.oMember.get_lProp("DiscountType", 0) == (int)PublicEnums.wfEnumSalesDiscountTypes.clngDiscountType_Standard)
                             {
                                 //Andere Rabatte verringern den später zurückgelieferten Level um 1
                                 lDiscountLevel--;
                             }
-                            else if (oPos.oMember.get_lProp("PosType", 0) == (int)wfEnumPosTypes.clngPosType_Text)
+                            else if (oPos.oMember.get_lProp("PosType", 0) == (int)PublicEnums.wfEnumSalesPosTypes.clngPosType_Text)
                             {
                                 //Die erste Textposition ohne offene Rabatte stoppt die Suche und liefert ihre Nummer zurück
                                 if (lDiscountLevel == 0)
@@ -896,13 +896,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     {
                         lPosType = oPos.oMember.get_lProp("PosType", 0);
                         sPosNumber = oPos.oMember.get_sProp("PosNumber", "");
-                        if ((lPosType == (int)wfEnumPosTypes.clngPosType_Article || lPosType == (int)wfEnumPosTypes.clngPosType_Subtotal ||
-                            lPosType == (int)wfEnumPosTypes.clngPosType_Special || (lPosType == (int)wfEnumPosTypes.clngPosType_CalculatedPrice & bNumberAlternativePos)) &&
+                        if ((lPosType == (int)PublicEnums.wfEnumSalesPosTypes.clngPosType_Article || lPosType == (int)PublicEnums.wfEnumSalesPosTypes.clngPosType_Subtotal ||
+                            lPosType == (int)PublicEnums.wfEnumSalesPosTypes.clngPosType_Special || (lPosType == (int)PublicEnums.wfEnumSalesPosTypes.clngPosType_CalculatedPrice & bNumberAlternativePos)) &&
                             sPosNumber.bIsNotNullOrEmpty())
                         {
                             return SalesOrderTools.gsGetNextPositionNumber(oClientInfo, sPosNumber);
                         }
-                        else if (lPosType == (int)wfEnumPosTypes.clngPosType_Text)
+                        else if (lPosType == (int)PublicEnums.wfEnumSalesPosTypes.clngPosType_Text)
                         {
                             //Subpositionen von Textpositionen (sind Rabatte oder Aufschlag) sollten auf jeden Fall
                             //gesondert numeriert werden

@@ -7,6 +7,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 	using dorrador.Sys.Permissions;
 	using dorrador.Sys.Tools;
 	using dorrador.Sys.Xml;
+	using dorrador.BusinessTasks.OpenItems.TransferAccounting;
 
 
 	/// <summary>

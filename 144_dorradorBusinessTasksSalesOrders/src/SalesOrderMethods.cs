@@ -989,10 +989,10 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             // A header-sum discount at top level that directly follows another
                             // such discount is changed to plus/minus, so it acts on the previous
                             // discount's result instead of counting the same sum twice.
-                            if (bDiscountPos && lCalculationType == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypeHeaderSum &&
+                            if (bDiscountPos && lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypeHeaderSum &&
                             oPos.oMember.get_lProp("DiscountType", 0) == 0 && oPos.oMember.get_lProp("tmpSumLevel", 0) == 0)
                             {
-                                oPos.oMember.set_Prop("DiscountCalcType", (object)(int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePlusMinusPosSum);
+                                oPos.oMember.set_Prop("DiscountCalcType", (object)(int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePlusMinusPosSum);
                             }
                             bDiscountPos = oPos.oMember.get_lProp("DiscountType", 0) == 0 && oPos.oMember.get_lProp("tmpSumLevel", 0) == 0;
                         }
@@ -1045,10 +1045,10 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             cPercent = SalesOrdPos.oMember.get_cProp("Discount", (decimal)0);
                             lCalculationType = SalesOrdPos.oMember.get_lProp("DiscountCalcType", 0);
 
-                            if (SalesOrdPos.oMember.get_lProp("DiscountType", 0) == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountTypes.wfSalesDiscountTypeSurcharge)
+                            if (SalesOrdPos.oMember.get_lProp("DiscountType", 0) == (int)PublicEnums.wfEnumSalesDiscountTypes.wfSalesDiscountTypeSurcharge)
                             {
                                 // Surcharge
-                                if (lCalculationType == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypeHeaderSum)
+                                if (lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypeHeaderSum)
                                 {
                                     lLevel = SalesOrdPos.oMember.get_lProp("tmpSumLevel", 0);
                                     // A header-sum surcharge is stored as a negative percentage so
@@ -1070,9 +1070,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                     cHeaderCharge = 100;
                                     cHeaderDiscount = 100;
                                 }
-                                else if (lCalculationType == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePlusMinusPosSum)
+                                else if (lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePlusMinusPosSum)
                                     cHeaderCharge = cHeaderCharge * (100 + cPercent) / 100;
-                                else if (lCalculationType == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePosSum)
+                                else if (lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePosSum)
                                 {
                                     // A position-sum factor joins the batch factor together with
                                     // any pending plus/minus factor, then the pending factor is
@@ -1094,7 +1094,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             else
                             {
                                 // Discount
-                                if (lCalculationType == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypeHeaderSum)
+                                if (lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypeHeaderSum)
                                 {
                                     lLevel = SalesOrdPos.oMember.get_lProp("tmpSumLevel", 0);
                                     icDiscountSubSum[lLevel] = cPercent;
@@ -1112,9 +1112,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                     cHeaderDiscount = 100;
                                     cHeaderCharge = 100;
                                 }
-                                else if (lCalculationType == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePlusMinusPosSum)
+                                else if (lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePlusMinusPosSum)
                                     cHeaderDiscount = cHeaderDiscount * (100 - cPercent) / 100;
-                                else if (lCalculationType == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePosSum)
+                                else if (lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePosSum)
                                 {
                                     cBatchDiscount = cBatchDiscount * (100 - cPercent) / 100;
                                     cBatchDiscount = cBatchDiscount * cHeaderDiscount / 100;
@@ -1206,18 +1206,18 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         }
                         else if (lActPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeDiscount)
                         {
-                            bSurcharge = oPos.oMember.get_lProp("DiscountType", 0) == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountTypes.wfSalesDiscountTypeSurcharge;
+                            bSurcharge = oPos.oMember.get_lProp("DiscountType", 0) == (int)PublicEnums.wfEnumSalesDiscountTypes.wfSalesDiscountTypeSurcharge;
                             lCalculationType = oPos.oMember.get_lProp("DiscountCalcType", 0);
 
                             // Order-sum discounts use everything accumulated so far, whatever
                             // header level it belongs to.
-                            if (lCalculationType == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypeOrderSum)
+                            if (lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypeOrderSum)
                             {
                                 oPos.oMember.set_Prop("Price", (object)cDiscountableSum);
                                 oPos.oMember.set_Prop("PriceS", (object)cTotalSum);
                                 if (bSurcharge) oPos.oMember.set_Prop("Price", (object)cTotalSum);
                             }
-                            else if (lCalculationType == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePlusMinusPosSum)
+                            else if (lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePlusMinusPosSum)
                             {
                                 oPos.oMember.set_Prop("Price", (object)0);
                                 oPos.oMember.set_Prop("PriceS", (object)0);
@@ -1237,7 +1237,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                     oPos.oMember.set_Prop("PriceS", (object)(oPriorPos.oMember.get_cProp("PriceS", (decimal)0) + oPriorPos.oMember.get_cProp("DiscountS", (decimal)0)));
                                 }
                             }
-                            else if (lCalculationType == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePosSum)
+                            else if (lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePosSum)
                             {
                                 oPos.oMember.set_Prop("Price", (object)cBatchDiscountableSum);
                                 oPos.oMember.set_Prop("PriceS", (object)cBatchTotalSum);
@@ -1260,7 +1260,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             cDiscount = -oPos.oMember.get_cProp("Price", (decimal)0) * oPos.oMember.get_cProp("Discount", (decimal)0) / 100;
                             cDiscount = Currencies.gcCurrRoundCash(oClientInfo, cDiscount, sCurrency);
 
-                            if (oPos.oMember.get_lProp("DiscountType", 0) == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesDiscountTypes.wfSalesDiscountTypeSurcharge)
+                            if (oPos.oMember.get_lProp("DiscountType", 0) == (int)PublicEnums.wfEnumSalesDiscountTypes.wfSalesDiscountTypeSurcharge)
                                 cDiscount = -cDiscount;
 
                             oPos.oMember.set_Prop("DiscountS", (object)cDiscount);
@@ -1477,7 +1477,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         oSalesOrder.oMember.get_sProp("CurrUnit", ""), oSalesOrder.oMember.get_dProp("CurrRate", 0), "", 0, false);
                         oMainTaxPos.oMember.set_Prop("InternalTurnover", (object)cTurnover);
 
-                        if (Math.Abs(oSalesOrderType.lRevenueStat) == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesOrderStatisticRevenueStats.wfSalesRevenueStatKeep)
+                        if (Math.Abs(oSalesOrderType.lRevenueStat) == (int)PublicEnums.wfEnumSalesOrderStatisticRevenueStats.wfSalesRevenueStatKeep)
                             oMainTaxPos.oMember.set_Prop("InternalRevenue", (object)cTurnover);
                         else
                         {
@@ -1652,7 +1652,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             // Revenue is turnover minus valuation (valuation price times base quantity, rounded to
             // two places), unless the order type keeps the turnover as revenue.
-            if (Math.Abs(oType.lRevenueStat) == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesOrderStatisticRevenueStats.wfSalesRevenueStatKeep)
+            if (Math.Abs(oType.lRevenueStat) == (int)PublicEnums.wfEnumSalesOrderStatisticRevenueStats.wfSalesRevenueStatKeep)
             {
                 oPos.oMember.set_Prop("InternalRevenue", (object)cOrderSumGross);
             }
@@ -1688,7 +1688,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             cOrderSumGross = oComb.oMember.get_cProp("InternalTurnover", (decimal)0);
 
             // No revenue statistic
-            if (Math.Abs(oType.lRevenueStat) == (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesOrderStatisticRevenueStats.wfSalesRevenueStatKeep)
+            if (Math.Abs(oType.lRevenueStat) == (int)PublicEnums.wfEnumSalesOrderStatisticRevenueStats.wfSalesRevenueStatKeep)
             {
                 oComb.oMember.set_Prop("InternalRevenue", (object)cOrderSumGross);
             }
@@ -3644,7 +3644,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
         public static bool gbSetPrintedState(ClientInfo oClientInfo, int lOrderID)
         {
-            dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderState=" + (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesPosStates.wfSalesStatePrinted,
+            dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderState=" + (int)PublicEnums.wfEnumSalesPosStates.wfSalesStatePrinted,
             "OrderID=" + lOrderID);
 
             dorrador.Sys.Tools.DynamicObject oPara = new DynamicObject();
@@ -3664,7 +3664,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         Recordset oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "pp.SubProductID, pp.Quantity, pp.Unit, pp.IsQuantityFixed, pp.IsInternal",
                         "tdProductProducts pp INNER JOIN tdProducts p ON p.ProductID = pp.SubProductID",
                         "pp.MainProductID=" + SOrderPos.oMember.get_lProp("ProductID", 0) +
-                        " AND pp.RelationType=" + (int)dorrador.Sys.Main.PublicEnums.wfEnumProductProductsRelationTypes.wfProductProdRelTypeMandatory,
+                        " AND pp.RelationType=" + (int)PublicEnums.wfEnumProductProductsRelationTypes.wfProductProdRelTypeMandatory,
                         "", "p.ProductNumber DESC", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (oRS.EOF)
                         {
@@ -3744,7 +3744,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             List<int> oColSubs = new List<int>();
 
             Recordset oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "SubProductID, Quantity, Unit", "tdProductProducts",
-            "MainProductID=" + oMainPos.oMember.get_lProp("ProductID", 0) + " AND RelationType=" + (int)dorrador.Sys.Main.PublicEnums.wfEnumProductProductsRelationTypes.wfProductProdRelTypeMandatory,
+            "MainProductID=" + oMainPos.oMember.get_lProp("ProductID", 0) + " AND RelationType=" + (int)PublicEnums.wfEnumProductProductsRelationTypes.wfProductProdRelTypeMandatory,
             "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Collection of mandatory subordinate products

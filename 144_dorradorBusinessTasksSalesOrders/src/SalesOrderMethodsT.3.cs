@@ -384,7 +384,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			{
 				// Only article and project positions take part in the main position state
 				// tracking. All other types count as done.
-				if (oSalesPos.oMember.get_lProp("PosType", 0) != (int)PosType.Artikel && oSalesPos.oMember.get_lProp("PosType", 0) != (int)PosType.Projekt) { return true; }
+				if (oSalesPos.oMember.get_lProp("PosType", 0) != (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct && oSalesPos.oMember.get_lProp("PosType", 0) != (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeCalcItem) { return true; }
 
 				bool bDeleted = (oSalesPos.oMember.get_bProp("PosDeleted", false));
 				lMainPosID = oSalesPos.oMember.get_lProp("MainPosID", 0);

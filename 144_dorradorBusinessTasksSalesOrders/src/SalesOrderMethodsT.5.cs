@@ -13,6 +13,9 @@ using dorrador.BusinessTasks.Sales.Orders;
 using dorrador.BusinessTasks.Base.ProductUnits;
 using dorrador.BusinessTasks.Base.General;
 using MF = dorrador.Sys.Main.Dictionary;
+using wfEnumStockProcessModes = dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockProcessModes;
+using wfEnumMovementType = dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockMovementTypes;
+using wfEnumDataSources = dorrador.Sys.Data.PublicEnums.wfEnumDataSources;
 
 namespace dorrador.BusinessTasks.Sales.Orders
 {

@@ -144,16 +144,16 @@ namespace dorrador.BusinessTasks.Sales.Orders
         // An absolute stock setting of 2 always maps to the open-order movement, whatever the
         // direction.
         if (DataTypeFunctions.Abs(oOrderType.lWarehouseStock) != 2)
-          oVarInfo.oMember.set_Prop("MovementTypeID", (int)BusinessTasks.Stock.PublicEnums.wfStockMovementTypes.StockMovementOrderRelease);
+          oVarInfo.oMember.set_Prop("MovementTypeID", (int)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockMovementTypes.wfMovementTypeInward);
         else
-          oVarInfo.oMember.set_Prop("MovementTypeID", (int)BusinessTasks.Stock.PublicEnums.wfStockMovementTypes.StockOpenOrderRelease);
+          oVarInfo.oMember.set_Prop("MovementTypeID", (int)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockMovementTypes.wfMovementTypeTransfer);
       }
       else
       {
         if (DataTypeFunctions.Abs(oOrderType.lWarehouseStock) != 2)
-          oVarInfo.oMember.set_Prop("MovementTypeID", (int)BusinessTasks.Stock.PublicEnums.wfStockMovementTypes.StockMovementDeliveryReversal);
+          oVarInfo.oMember.set_Prop("MovementTypeID", (int)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockMovementTypes.wfMovementTypeLeafin);
         else
-          oVarInfo.oMember.set_Prop("MovementTypeID", (int)BusinessTasks.Stock.PublicEnums.wfStockMovementTypes.StockOpenOrderRelease);
+          oVarInfo.oMember.set_Prop("MovementTypeID", (int)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockMovementTypes.wfMovementTypeTransfer);
       }
 
       oVarInfo.oMember.set_Prop("ShowSingle", 0);

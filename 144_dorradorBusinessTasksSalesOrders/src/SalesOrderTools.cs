@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.Sales.Orders {
                     return DataTypeFunctions.gsCStr(DataTypeFunctions.gdtCDate(Convert.ToString(vntValue)));
                 }
             }
-            else if (lDataType == DataTypeFunctions.wfEnumDataTypes.wfBoolean)
+            else if (vntValue is bool)
                 return DataTypeFunctions.gsCStr(vntValue);
 
             else if (lDataType == DataTypeFunctions.wfEnumDataTypes.wfNumeric) {
@@ -1637,7 +1637,7 @@ namespace dorrador.BusinessTasks.Sales.Orders {
             int lZone = 0;
 
             // Requests other than from the web shop only see entries not hidden in the portal.
-            if (lSource == (int)wfEnumShippingInfoSources.wfShippingCostsWebShop) {
+            if (lSource == (int)PublicEnums.wfEnumShippingInfoSources.wfShippingCostsWebShop) {
                 sExemptCheck = "";
             }
             else {
@@ -1746,7 +1746,7 @@ namespace dorrador.BusinessTasks.Sales.Orders {
 
             if (!bZone) {
 
-                if (lSource == (int)wfEnumShippingInfoSources.wfShippingCostsWebShop) {
+                if (lSource == (int)PublicEnums.wfEnumShippingInfoSources.wfShippingCostsWebShop) {
                     sExemptCheck="";
                 } else {
                     sExemptCheck = " AND HideInPortal = 0";

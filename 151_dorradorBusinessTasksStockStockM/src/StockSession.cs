@@ -108,7 +108,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 
                 // Page count is the position row count divided by the page size, always rounded
                 // up, so 23 rows with a page size of 5 give 5 pages and 0 rows give 0.
-                lPages = glCInt(gcRound(Convert.ToDecimal((double)(glGetDBCount(oClientInfo, "tdStockSessionPos", "SessionID=" + lSessionID.ToString(), "*", wfEnumDataSources.wfDataSourceData) / (double)glGetPageSize(oClientInfo, wfEnumPageSize.wf5))), 0, wfEnumRoundMode.wfRoundUp));
+                lPages = glCInt(gcRound(Convert.ToDecimal((double)(glGetDBCount(oClientInfo, "tdStockSessionPos", "SessionID=" + lSessionID.ToString(), "*", wfEnumDataSources.wfDataSourceData) / (double)glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting))), 0, wfEnumRoundMode.wfRoundUp));
                 return true;
             }
             catch {

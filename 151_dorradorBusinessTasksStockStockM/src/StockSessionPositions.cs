@@ -151,7 +151,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 				if (sAddClause.bIsNotNullOrEmpty()) sClause += " AND " + sAddClause;
 
 				rsData = DataMethods.grsGetDBRecordsetPage(oClientInfo,
-					lPage, Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wf_enm_BIGPAGE),
+					lPage, Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting),
 					"tdStockSessionPos.*,p.Matchcode,p.ProductNumber,wt.WarehouseDesc as WarehouseDescTarget,ws.WarehouseDesc as WarehouseDescSource,tdStockMovementTypes.MovementName," +
 					"op.ProductNumber as ProductNumberOrig, op.Matchcode as MatchcodeOrig, wd.WarehouseDesc AS WarehouseDescDevice, p.ManufacturerNumber, p.MatchcodeAdd",
 					" tdStockSessionPos left outer join tdWarehouses As wt " +

@@ -4,7 +4,7 @@ Imports dorrador.Sys.Data
 Imports dorrador.Sys.DataConnection
 Imports dorrador.BusinessTasks.Resources
 
-' 121 dorrador.BusinessTasks.Resources and 052 Manufacturing.Workprocesses on the database that
+' 121 dorrador.BusinessTasks.Resources, 051 Manufacturing.WorkCenters and 052 Manufacturing.Workprocesses on the database that
 ' db/setup.sh prepares (their section in db/schema.sql), from the session a successful login leaves.
 Public Class ResourcesTests
 
@@ -45,6 +45,16 @@ Public Class ResourcesTests
         Dim oClientInfo = goSession()
         Assert.Equal("930101$!$Gehäuse", dorrador.BusinessTasks.Manufacturing.Workprocesses.Functions.msCheckWorkProcessUsage(oClientInfo, 9351))
         Assert.Equal("", dorrador.BusinessTasks.Manufacturing.Workprocesses.Functions.msCheckWorkProcessUsage(oClientInfo, 9352))
+    End Sub
+
+    <Fact>
+    Public Sub WorkcenterLoadsItsRowAndMissesAnUnknownOne()
+        Dim oClientInfo = goSession()
+        Dim oWorkcenter As New dorrador.BusinessTasks.Manufacturing.WorkCenters.Workcenter
+        Assert.True(oWorkcenter.gbLoad(oClientInfo, 9361))
+        Assert.Equal("Drehbank", oWorkcenter.oMember.sProp("Name1"))
+        Assert.Equal(7, oWorkcenter.oMember.lProp("ResourceID"))
+        Assert.False(oWorkcenter.gbLoad(oClientInfo, 9362))
     End Sub
 
 End Class
