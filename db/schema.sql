@@ -1473,7 +1473,7 @@ CREATE TABLE IF NOT EXISTS tdStockSessionPos (PosID integer PRIMARY KEY, Session
   WarehouseDevice integer NOT NULL DEFAULT 0, ReservationPosID integer NOT NULL DEFAULT 0, ProductInfo text);
 INSERT INTO tdWarehouseTypes (WarehouseTypeID, WarehouseTypeDesc) VALUES (1, 'Lager');
 INSERT INTO tdStockMovementTypes (MovementID, MovementDesc, AddPosition, RemovePosition, MovementExclusion) VALUES
-  (1, 'Wareneingang', -1, 0, 'Stock'), (2, 'Entnahme', 0, -1, 'Stock');
+  (1, 'Wareneingang', -1, 0, 'Stock'), (3, 'Entnahme', 0, -1, 'Stock');
 INSERT INTO tdStockWithDrawalTypes (StockWithDrawalID, StockWithDrawalDesc, StockWithDrawalFunction) VALUES
   (1, 'Nach Wertungsgruppe', 'dorrador.BusinessTasks.Stock.Valuation.ValuationGroup.ValuationGroup');
 INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID, WarehouseType, AllowNegative) VALUES
@@ -1573,3 +1573,188 @@ INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, 
 CREATE TABLE IF NOT EXISTS tdWorkcenters (WorkcenterID integer PRIMARY KEY, WorkCenterNumber varchar(50), Name1 varchar(100),
   ResourceID integer NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0, CreationDate timestamp, CreationUser varchar(50));
 INSERT INTO tdWorkcenters (WorkcenterID, WorkCenterNumber, Name1, ResourceID) VALUES (9361, 'AP-1', 'Drehbank', 7) ON CONFLICT DO NOTHING;
+
+-- 160 Sys.Workflow: rules for a workflow event, their conditions, the action types and the
+-- event parameters' types (0 text, 1 integer, 2 amount, 3 date); a task action writes tsTasks.
+CREATE TABLE IF NOT EXISTS tdWorkflowRules (RuleID integer PRIMARY KEY, EventID integer, UserName varchar(50), DivisionNr integer NOT NULL DEFAULT 0, ActionType integer, ActionParams text);
+CREATE TABLE IF NOT EXISTS tdWorkflowRuleConditions (ConditionID integer PRIMARY KEY, RuleID integer, ParamName varchar(50), Operator integer, ParamValue varchar(255), AndCondition smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tsWorkflowActionTypes (TypeID integer PRIMARY KEY, MainTypeID integer);
+CREATE TABLE IF NOT EXISTS tsWorkflowEventParams (EventID integer, ParamName varchar(50), ParamType integer);
+ALTER TABLE tsTasks ADD COLUMN IF NOT EXISTS TaskDesc varchar(200), ADD COLUMN IF NOT EXISTS CreatorName varchar(50), ADD COLUMN IF NOT EXISTS TaskDate timestamp, ADD COLUMN IF NOT EXISTS TaskText text, ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS Importance integer, ADD COLUMN IF NOT EXISTS TaskGroupName varchar(100), ADD COLUMN IF NOT EXISTS TaskType integer, ADD COLUMN IF NOT EXISTS TaskCommand varchar(255);
+INSERT INTO tsWorkflowActionTypes (TypeID, MainTypeID) VALUES (1, 0), (2, 1), (3, 2) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 058 (its project also holds dorrador.BusinessTasks.Accounting.Main, the ledger booking engine):
+-- booking sessions and their positions (account types 1 impersonal, 2 customer, 3 supplier;
+-- PosState 0 new, 1 journalled) with splits, cost allocations and open items, booking templates;
+-- a journalled position stands in tdBookingJournalPos under its SessionPosID, one row per side.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdBookingSessions (SessionID integer PRIMARY KEY, SessionDesc varchar(255), SessionCategory integer, SessionType integer NOT NULL DEFAULT 0,
+  DivisionNr integer, BookingJournalID integer NOT NULL DEFAULT 0, BookingDate timestamp, BookingPeriod integer, UserName varchar(50),
+  ProcessType integer NOT NULL DEFAULT 0, IsFixed smallint NOT NULL DEFAULT 0, CreationDate timestamp);
+CREATE TABLE IF NOT EXISTS tdBookingSessionPos (PosID integer PRIMARY KEY, SessionID integer, DivisionNr integer, BookingJournalID integer NOT NULL DEFAULT 0,
+  BookingDate timestamp, BookingPeriod integer, DocumentNumber varchar(50), BookingText varchar(255), DebitAccountType integer NOT NULL DEFAULT 0,
+  DebitAccount integer NOT NULL DEFAULT 0, CreditAccountType integer NOT NULL DEFAULT 0, CreditAccount integer NOT NULL DEFAULT 0,
+  BookingAmount numeric(19,4) NOT NULL DEFAULT 0, BookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, CurrUnit varchar(10),
+  FixCurrAmount smallint NOT NULL DEFAULT 0, TaxKey integer NOT NULL DEFAULT 0, PosState integer NOT NULL DEFAULT 0, SessionPosSource integer NOT NULL DEFAULT 0,
+  TemplateID integer NOT NULL DEFAULT 0, CancelPosID integer NOT NULL DEFAULT 0, UserName varchar(50));
+CREATE TABLE IF NOT EXISTS tdBookingSessionPosSplit (SplitPosID integer PRIMARY KEY, SessionPosID integer, AccountType integer, Account integer,
+  BookingAmount numeric(19,4) NOT NULL DEFAULT 0, BookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, BookingText varchar(255));
+CREATE TABLE IF NOT EXISTS tdBookingSessionPosCostAcc (PosID integer PRIMARY KEY, SessionPosID integer, CostCenterID integer NOT NULL DEFAULT 0,
+  CostObjectiveID integer NOT NULL DEFAULT 0, ProjectID integer NOT NULL DEFAULT 0, Amount numeric(19,4) NOT NULL DEFAULT 0, Percentage numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBookingSessionPosOpenItems (PosID integer PRIMARY KEY, SessionPosID integer, OpenItemID integer NOT NULL DEFAULT 0,
+  OpenItemNumber varchar(50), Amount numeric(19,4) NOT NULL DEFAULT 0, AmountInternal numeric(19,4) NOT NULL DEFAULT 0, CurrUnit varchar(10),
+  OpenItemDate timestamp, DueDate timestamp, DivisionNr integer, PaymentCondition integer NOT NULL DEFAULT 0, SetCompleted smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBookingTemplates (TemplateID integer PRIMARY KEY, TemplateDesc varchar(255), DebitAccountType integer NOT NULL DEFAULT 0,
+  DebitAccount integer NOT NULL DEFAULT 0, CreditAccountType integer NOT NULL DEFAULT 0, CreditAccount integer NOT NULL DEFAULT 0,
+  TaxKey integer NOT NULL DEFAULT 0, BookingText varchar(255));
+ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS SessionID integer, ADD COLUMN IF NOT EXISTS SessionPosID integer,
+  ADD COLUMN IF NOT EXISTS DocumentNumber varchar(50);
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostAccounting smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DefaultCostCenterID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DefaultCostObjectiveID integer NOT NULL DEFAULT 0;
+
+-- ---------------------------------------------------------------------------------------------
+-- Report lists, part 2 (issue 8): the report classes of 130, 131, 133, 134, 136, 138, 139 by their
+-- reporting names (the purchase twins of 136's classes and 139's Ratings under a prefix).
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('PurchaseTurnoverDays', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverDays', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverDays'),
+  ('PurchaseTurnoverDivPer', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverDivPer', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverDivPer'),
+  ('PurchaseTurnoverDivisions', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverDivisions', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverDivisions'),
+  ('TurnoverProGr', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverProGr', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverProGr'),
+  ('TurnoverProGrPer', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverProGrPer', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverProGrPer'),
+  ('TurnoverProGrSupp', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverProGrSupp', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverProGrSupp'),
+  ('TurnoverProGrSuppGr', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverProGrSuppGr', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverProGrSuppGr'),
+  ('PurchaseTurnoverProdPer', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverProdPer', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverProdPer'),
+  ('TurnoverProdSupp', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverProdSupp', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverProdSupp'),
+  ('TurnoverProdSuppGr', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverProdSuppGr', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverProdSuppGr'),
+  ('PurchaseTurnoverProducts', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverProducts', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverProducts'),
+  ('TurnoverSuppGr', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverSuppGr', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverSuppGr'),
+  ('TurnoverSuppGrPer', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverSuppGrPer', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverSuppGrPer'),
+  ('TurnoverSuppGrPro', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverSuppGrPro', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverSuppGrPro'),
+  ('TurnoverSuppGrProGr', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverSuppGrProGr', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverSuppGrProGr'),
+  ('TurnoverSuppPer', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverSuppPer', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverSuppPer'),
+  ('TurnoverSuppProd', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverSuppProd', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverSuppProd'),
+  ('TurnoverSuppProdGr', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverSuppProdGr', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverSuppProdGr'),
+  ('TurnoverSuppliers', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverSuppliers', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverSuppliers'),
+  ('BatchesStack', 'dorrador.BusinessTasks.Reporting.Reminders', 'BatchesStack', 'dorrador.BusinessTasks.Reporting.Reminders.BatchesStack'),
+  ('SourceInfo', 'dorrador.BusinessTasks.Reporting.Reminders', 'SourceInfo', 'dorrador.BusinessTasks.Reporting.Reminders.SourceInfo'),
+  ('Commissions', 'dorrador.BusinessTasks.Reporting.SalesCommissions', 'Commissions', 'dorrador.BusinessTasks.Reporting.SalesCommissions.Commissions'),
+  ('MaturityList', 'dorrador.BusinessTasks.Reporting.SalesCommissions', 'MaturityList', 'dorrador.BusinessTasks.Reporting.SalesCommissions.MaturityList'),
+  ('PaymentList', 'dorrador.BusinessTasks.Reporting.SalesCommissions', 'PaymentList', 'dorrador.BusinessTasks.Reporting.SalesCommissions.PaymentList'),
+  ('ContractDocuments', 'dorrador.BusinessTasks.Reporting.SalesContracts', 'ContractDocuments', 'dorrador.BusinessTasks.Reporting.SalesContracts.ContractDocuments'),
+  ('ContractDocumentsAbo', 'dorrador.BusinessTasks.Reporting.SalesContracts', 'ContractDocumentsAbo', 'dorrador.BusinessTasks.Reporting.SalesContracts.ContractDocumentsAbo'),
+  ('ListOrders', 'dorrador.BusinessTasks.Reporting.SalesContracts', 'ListOrders', 'dorrador.BusinessTasks.Reporting.SalesContracts.ListOrders'),
+  ('Lists', 'dorrador.BusinessTasks.Reporting.SalesContracts', 'Lists', 'dorrador.BusinessTasks.Reporting.SalesContracts.Lists'),
+  ('Orders', 'dorrador.BusinessTasks.Reporting.SalesContracts', 'Orders', 'dorrador.BusinessTasks.Reporting.SalesContracts.Orders'),
+  ('Processes', 'dorrador.BusinessTasks.Reporting.SalesContracts', 'Processes', 'dorrador.BusinessTasks.Reporting.SalesContracts.Processes'),
+  ('Reorg', 'dorrador.BusinessTasks.Reporting.SalesContracts', 'Reorg', 'dorrador.BusinessTasks.Reporting.SalesContracts.Reorg'),
+  ('Stocks', 'dorrador.BusinessTasks.Reporting.SalesContracts', 'Stocks', 'dorrador.BusinessTasks.Reporting.SalesContracts.Stocks'),
+  ('Turnovers', 'dorrador.BusinessTasks.Reporting.SalesContracts', 'Turnovers', 'dorrador.BusinessTasks.Reporting.SalesContracts.Turnovers'),
+  ('TurnoverCustGr', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverCustGr', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverCustGr'),
+  ('TurnoverCustGrPer', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverCustGrPer', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverCustGrPer'),
+  ('TurnoverCustGrProd', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverCustGrProd', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverCustGrProd'),
+  ('TurnoverCustGrProdGr', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverCustGrProdGr', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverCustGrProdGr'),
+  ('TurnoverCustPer', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverCustPer', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverCustPer'),
+  ('TurnoverCustProd', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverCustProd', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverCustProd'),
+  ('TurnoverCustProdGr', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverCustProdGr', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverCustProdGr'),
+  ('TurnoverCustProdSum', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverCustProdSum', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverCustProdSum'),
+  ('TurnoverCustProdVariants', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverCustProdVariants', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverCustProdVariants'),
+  ('TurnoverCustomers', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverCustomers', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverCustomers'),
+  ('TurnoverDays', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverDays', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverDays'),
+  ('TurnoverDetailCustProd', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverDetailCustProd', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverDetailCustProd'),
+  ('TurnoverDivPer', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverDivPer', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverDivPer'),
+  ('TurnoverDivisions', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverDivisions', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverDivisions'),
+  ('TurnoverPeriodProdVariants', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverPeriodProdVariants', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverPeriodProdVariants'),
+  ('TurnoverProdCatCust', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProdCatCust', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProdCatCust'),
+  ('TurnoverProdCatCustGr', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProdCatCustGr', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProdCatCustGr'),
+  ('TurnoverProdCatPer', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProdCatPer', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProdCatPer'),
+  ('TurnoverProdCust', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProdCust', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProdCust'),
+  ('TurnoverProdCustGr', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProdCustGr', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProdCustGr'),
+  ('TurnoverProdGr', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProdGr', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProdGr'),
+  ('TurnoverProdGrCust', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProdGrCust', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProdGrCust'),
+  ('TurnoverProdGrCustGr', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProdGrCustGr', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProdGrCustGr'),
+  ('TurnoverProdGrPer', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProdGrPer', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProdGrPer'),
+  ('TurnoverProdPer', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProdPer', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProdPer'),
+  ('TurnoverProdVariantCust', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProdVariantCust', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProdVariantCust'),
+  ('TurnoverProdVariantCustGr', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProdVariantCustGr', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProdVariantCustGr'),
+  ('TurnoverProdVariantPer', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProdVariantPer', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProdVariantPer'),
+  ('TurnoverProductVariants', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProductVariants', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProductVariants'),
+  ('TurnoverProducts', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverProducts', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverProducts'),
+  ('TurnoverUsers', 'dorrador.BusinessTasks.Reporting.SalesStat', 'TurnoverUsers', 'dorrador.BusinessTasks.Reporting.SalesStat.TurnoverUsers'),
+  ('CountingList', 'dorrador.BusinessTasks.Reporting.StockInventory', 'CountingList', 'dorrador.BusinessTasks.Reporting.StockInventory.CountingList'),
+  ('CountingProtocol', 'dorrador.BusinessTasks.Reporting.StockInventory', 'CountingProtocol', 'dorrador.BusinessTasks.Reporting.StockInventory.CountingProtocol'),
+  ('DifferencyList', 'dorrador.BusinessTasks.Reporting.StockInventory', 'DifferencyList', 'dorrador.BusinessTasks.Reporting.StockInventory.DifferencyList'),
+  ('StockInventoryImportLog', 'dorrador.BusinessTasks.Reporting.StockInventory', 'StockInventoryImportLog', 'dorrador.BusinessTasks.Reporting.StockInventory.StockInventoryImportLog'),
+  ('StocklistLastInventoryDate', 'dorrador.BusinessTasks.Reporting.StockInventory', 'StocklistLastInventoryDate', 'dorrador.BusinessTasks.Reporting.StockInventory.StocklistLastInventoryDate'),
+  ('ValuationList', 'dorrador.BusinessTasks.Reporting.StockInventory', 'ValuationList', 'dorrador.BusinessTasks.Reporting.StockInventory.ValuationList'),
+  ('WPRatings', 'dorrador.BusinessTasks.Reporting.WebPortal', 'Ratings', 'dorrador.BusinessTasks.Reporting.WebPortal.Ratings'),
+  ('RatingsAverage', 'dorrador.BusinessTasks.Reporting.WebPortal', 'RatingsAverage', 'dorrador.BusinessTasks.Reporting.WebPortal.RatingsAverage'),
+  ('WPOnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPOnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal.WPOnlineShopOrders'),
+  ('WPOrderedProducts', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPOrderedProducts', 'dorrador.BusinessTasks.Reporting.WebPortal.WPOrderedProducts'),
+  ('WPWebShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPWebShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal.WPWebShopOrders')
+ON CONFLICT DO NOTHING;
+-- 131 Reporting.Reminders: reminder batches, the proposal rows of open batches (sources) and the
+-- reminders of processed ones (results).
+CREATE TABLE IF NOT EXISTS tdReminderBatches (BatchID integer PRIMARY KEY, BatchDesc varchar(255), UserName varchar(50),
+  CreationDate timestamp, ProcessDate timestamp);
+CREATE TABLE IF NOT EXISTS tdReminderSources (SourceID integer PRIMARY KEY, BatchID integer, CustomerID integer, ContactID integer,
+  ReminderLevel integer NOT NULL DEFAULT 0, CreateReminder smallint NOT NULL DEFAULT 0, CurrUnit varchar(10),
+  SumInvoiced numeric(19,4) NOT NULL DEFAULT 0, SumPayed numeric(19,4) NOT NULL DEFAULT 0, SumInterest numeric(19,4) NOT NULL DEFAULT 0,
+  ReminderFee numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdReminderResults (ReminderID integer PRIMARY KEY, BatchID integer, CustomerID integer, ContactID integer,
+  ReminderLevel integer NOT NULL DEFAULT 0, CurrUnit varchar(10), SumInvoiced numeric(19,4) NOT NULL DEFAULT 0,
+  SumPayed numeric(19,4) NOT NULL DEFAULT 0, SumInterest numeric(19,4) NOT NULL DEFAULT 0, ReminderFee numeric(19,4) NOT NULL DEFAULT 0,
+  EMail varchar(255), SendDate timestamp);
+INSERT INTO tdReminderBatches VALUES (13101, 'Mahnlauf März', 'ADM', '2026-03-01', NULL), (13102, 'Mahnlauf Februar', 'ADM', '2026-02-01', '2026-02-02'),
+  (13103, 'Mahnlauf Januar', 'OTHER', '2026-01-01', NULL) ON CONFLICT DO NOTHING;
+INSERT INTO tdReminderSources (SourceID, BatchID, CustomerID) VALUES (13101, 13101, 12211), (13102, 13101, 12212), (13103, 13103, 12211)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdReminderResults (ReminderID, BatchID, CustomerID) VALUES (13101, 13102, 12211) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 080 WebPortal.Shop (ShopFunctions, ProductFunctions, ShoppingCartFunctions): the portal's shop
+-- with its template customer, catalogs and approvals, the visitor's carts and positions.
+-- 083 shop elements (product price, product notification), 085 cache/AJAX containers: their
+-- element types and portal page 2 (a cache container around a product price, a notification form).
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdWPShops (ShopID integer PRIMARY KEY, PortalID integer NOT NULL DEFAULT 0, ShopName varchar(100),
+  StartCatalog integer NOT NULL DEFAULT 0, TemplateCustomerID integer NOT NULL DEFAULT 0, NoShipmentCosts smallint NOT NULL DEFAULT 0,
+  MaxCouponAmount integer NOT NULL DEFAULT 0, OldPriceListID integer NOT NULL DEFAULT 0, OrderPriceList integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWPShopCatalogs (ShopID integer, CatalogID integer, PRIMARY KEY (ShopID, CatalogID));
+CREATE TABLE IF NOT EXISTS tdWebShopCatalogApprovals (CatalogID integer, CustomerID integer NOT NULL DEFAULT 0, CustomerGroupName varchar(50));
+CREATE TABLE IF NOT EXISTS tdWebShopProductApprovals (ProductID integer, CustomerID integer NOT NULL DEFAULT 0, CustomerGroupName varchar(50));
+CREATE TABLE IF NOT EXISTS tdProductCatalogProducts (CatalogID integer, ProductID integer, PRIMARY KEY (CatalogID, ProductID));
+ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS CatalogTree varchar(255), ADD COLUMN IF NOT EXISTS RequiresPermission smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS RequiresPermission smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS HideProduct smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdWPPortals ADD COLUMN IF NOT EXISTS UseApprovals smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdWPShoppingCarts (ShoppingCartID integer PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0, CartType integer NOT NULL DEFAULT 1,
+  ClientID varchar(50), ContactID integer NOT NULL DEFAULT 0, AddressID integer NOT NULL DEFAULT 0, CustomerID integer NOT NULL DEFAULT 0,
+  DeliveryAddressID integer NOT NULL DEFAULT 0, PaymentAddressID integer NOT NULL DEFAULT 0, ShipmentCondition varchar(50), PaymentCondition integer NOT NULL DEFAULT 0,
+  OrderID integer NOT NULL DEFAULT 0, DescText text, CreateDate timestamp);
+CREATE TABLE IF NOT EXISTS tdWPShoppingCartPos (PosID integer PRIMARY KEY, ShoppingCartID integer NOT NULL, ProductID integer NOT NULL DEFAULT 0,
+  VariantID integer NOT NULL DEFAULT 0, Name1 varchar(255), Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0,
+  PriceS numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), TaxKey integer NOT NULL DEFAULT 0, TaxRate numeric(19,4) NOT NULL DEFAULT 0,
+  TaxAmount numeric(19,4) NOT NULL DEFAULT 0, CouponNumberID integer NOT NULL DEFAULT 0, TextInfo varchar(255));
+CREATE TABLE IF NOT EXISTS tdWPProductNotifications (NotificationID integer PRIMARY KEY, ProductID integer, VariantID integer NOT NULL DEFAULT 0,
+  EMail varchar(80), RegistrationDate timestamp, ElementID integer, LanguageID varchar(10), AddressID integer NOT NULL DEFAULT 0,
+  ContactID integer NOT NULL DEFAULT 0, CustomerID integer NOT NULL DEFAULT 0, LoggedIn integer NOT NULL DEFAULT 0, IsCompleted smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tsTempWPCache (ElementID integer, CacheKey varchar(100), EntryDate timestamp, CacheHTML text,
+  HeaderScripts text, BodyEndScripts text);
+INSERT INTO tdWPShops (ShopID, PortalID, ShopName, TemplateCustomerID, MaxCouponAmount) VALUES (1, 1, 'Shop', 9470, 2) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopProducts (ProductID) VALUES (9471) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (2, 1, 'Produkt') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
+  (831, 'ProductPrice', 'dorrador.FrontendApp.WebPortal.Elements.Shop', 'dorrador.FrontendApp.WebPortal.Elements.Shop.ProductPrice'),
+  (832, 'ProductNotification', 'dorrador.FrontendApp.WebPortal.Elements.Shop', 'dorrador.FrontendApp.WebPortal.Elements.Shop.ProductNotification'),
+  (851, 'AJAXContainer', 'dorrador.FrontendApp.WebPortal.Elements.Sys', 'dorrador.FrontendApp.WebPortal.Elements.Sys.AJAXContainer'),
+  (852, 'AJAXUpdateContainer', 'dorrador.FrontendApp.WebPortal.Elements.Sys', 'dorrador.FrontendApp.WebPortal.Elements.Sys.AJAXUpdateContainer'),
+  (853, 'CacheContainer', 'dorrador.FrontendApp.WebPortal.Elements.Sys', 'dorrador.FrontendApp.WebPortal.Elements.Sys.CacheContainer')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
+  (20, 1, 2, 0, 1, 'PriceCache', 853), (21, 1, 2, 20, 1, 'Price', 831), (22, 1, 2, 0, 2, 'Notify', 832) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (20, 'CacheTime', '30'), (20, 'KeyProduct', '-1'),
+  (20, 'KeyCustomer', '-1'), (22, 'TaskDescRegistration', 'Benachrichtigung $ProductNumber$ an $EMailAddress$') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (21, 'PricePost', '', 'EUR'),
+  (22, 'SuccessText', '', 'Gespeichert'), (22, 'EMailFormatError', '', 'Falsche Adresse: $EMailAddress$') ON CONFLICT DO NOTHING;

@@ -41,6 +41,9 @@ Public Class DataTypeFunctions
         wfCInt = wfDataTypeInt
         wfCDate = wfDataTypeDate
         wfCCur = wfDataTypeNumber
+        wfEString = wfDataTypeString
+        wfENumber = wfDataTypeInt
+        wfECurrency = wfDataTypeNumber
     End Enum
 
     Public Enum wfEnumDateFormats

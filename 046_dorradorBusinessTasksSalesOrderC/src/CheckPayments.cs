@@ -8,7 +8,7 @@ using dorrador.Sys.Xml;
 using static dorrador.Sys.Data.Extensions;
 using static dorrador.Sys.Tools.StringFunctions;
 using static dorrador.Sys.Tools.DataTypeFunctions;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.BusinessTasks.OpenItems.TransferAccounting;
 namespace dorrador.BusinessTasks.Sales.OrderComm
 {

@@ -7,7 +7,7 @@ using dorrador.Sys.Xml;
 using static dorrador.Sys.Data.Extensions;
 using static dorrador.Sys.Tools.StringFunctions;
 using static dorrador.Sys.Tools.DataTypeFunctions;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 namespace dorrador.BusinessTasks.Sales.OrderComm
 {
 	/// <summary>

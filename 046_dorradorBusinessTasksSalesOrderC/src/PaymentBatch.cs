@@ -18,7 +18,7 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
             // Run a count-only query first; field 0 holds COUNT(*), so an empty selection stops
             // here before any batch row is written.
             Recordset rs = grsGetSalesOrderCommissions(oClientInfo, sXmlValues, true, PublicEnums.wfEnumSalesOrderCommSelectState.wfSOCSelectStatePayable);
-            if (rs.Fields[0].lValue <= 0)
+            if (rs.get_Fields(0).lValue <= 0)
             {
                 oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Es sind keine Provisionen zur Buchung vorhanden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeWarning);
                 return 0;
@@ -74,10 +74,10 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
                 sSql = "INSERT INTO tdCommissionPayments" +
                        " (PaymentID, CommissionID, CommissionValue, CommissionFactor,PaymentValue, PaymentDate, BatchID)" +
                        " VALUES (" + iPaymentID +
-                       ", " + rs.Fields["CommID"].lValue +
-                       ", " + DataTypeFunctions.Str(rs.Fields["Commission"].cValue) +
-                       ", " + DataTypeFunctions.Str(rs.Fields["CommissionFactor"].cValue) +
-                       ", " + DataTypeFunctions.Str(rs.Fields["Payment"].cValue) +
+                       ", " + rs.get_Fields("CommID").lValue +
+                       ", " + DataTypeFunctions.Str(rs.get_Fields("Commission").cValue) +
+                       ", " + DataTypeFunctions.Str(rs.get_Fields("CommissionFactor").cValue) +
+                       ", " + DataTypeFunctions.Str(rs.get_Fields("Payment").cValue) +
                        ", " + DataTools.gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate) +
                        ", " + iBatchID + ");";
                 lRet1 = DataMethods2.glDBExecute(oClientInfo, sSql);
@@ -87,9 +87,9 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
                 if (lRet1 == 1)
                 {
                     sSql = "UPDATE tdSalesOrderPosCommissions" +
-                           " SET PaymentSum = " + DataTypeFunctions.Str(rs.Fields["HiddenPaymentSum"].cValue + rs.Fields["Commission"].cValue) +
+                           " SET PaymentSum = " + DataTypeFunctions.Str(rs.get_Fields("HiddenPaymentSum").cValue + rs.get_Fields("Commission").cValue) +
                            ", PaymentCompleted = " + iCommCompleted +
-                           " WHERE CommissionID = " + rs.Fields["CommID"].lValue;
+                           " WHERE CommissionID = " + rs.get_Fields("CommID").lValue;
                     lRet1 = DataMethods2.glDBExecute(oClientInfo, sSql);
                     // If the commission update fails, remove the payment just inserted so the
                     // payment and the paid status stay in step.
@@ -152,37 +152,37 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
                     // commission is negated.
                     if (rsResult["CommissionType"].lValue == -1)
                     {
-                        rsResult.Fields["DueState"].Value = -1;
+                        rsResult.get_Fields("DueState").Value = -1;
                         rsResult["Commission"].Value = -rsResult["HiddenCommission"].cValue;
                     }
                     else
-                        switch (rsResult.Fields["HiddenDueType"].lValue)
+                        switch (rsResult.get_Fields("HiddenDueType").lValue)
                         {
                             // Due type 0 is due in full while the commission is not completed.
                             case 0:
-                                rsResult.Fields["DueState"].Value = BasicFunctions.IIf(rsResult.Fields["HiddenCompleted"].lValue == 0, -1, 0);
-                                rsResult.Fields["Commission"].Value = rsResult.Fields["HiddenCommission"].Value;
+                                rsResult.get_Fields("DueState").Value = BasicFunctions.IIf(rsResult.get_Fields("HiddenCompleted").lValue == 0, -1, 0);
+                                rsResult.get_Fields("Commission").Value = rsResult.get_Fields("HiddenCommission").Value;
                                 break;
                             // Due type 1 is due in full only once the customer payment rate
                             // reaches the completed rate.
                             case 1:
-                                rsResult.Fields["DueState"].Value = BasicFunctions.IIf((rsResult.Fields["HiddenCompleted"].lValue == 0) &&
-                                     (rsResult.Fields["HiddenCustPaymentRate"].cValue >= cCompletedRate), -1, 0);
-                                rsResult.Fields["Commission"].Value = rsResult.Fields["HiddenCommission"].Value;
+                                rsResult.get_Fields("DueState").Value = BasicFunctions.IIf((rsResult.get_Fields("HiddenCompleted").lValue == 0) &&
+                                     (rsResult.get_Fields("HiddenCustPaymentRate").cValue >= cCompletedRate), -1, 0);
+                                rsResult.get_Fields("Commission").Value = rsResult.get_Fields("HiddenCommission").Value;
                                 break;
                             // Due type 2 earns commission in proportion to the customer payment
                             // rate, capped at 100. Example: commission 200 at rate 60 earns 120.
                             case 2:
-                                decimal cRate = rsResult.Fields["HiddenCustPaymentRate"].cValue;
+                                decimal cRate = rsResult.get_Fields("HiddenCustPaymentRate").cValue;
                                 if (cRate > 100) cRate = 100;
-                                rsResult.Fields["DueState"].Value = BasicFunctions.IIf((rsResult.Fields["HiddenCompleted"].lValue == 0) &&
-                                     (rsResult.Fields["HiddenCommission"].cValue * cRate / 100 - rsResult.Fields["HiddenPaymentSum"].cValue != 0), -1, 0);
-                                rsResult.Fields["Commission"].Value = rsResult.Fields["HiddenCommission"].cValue * cRate / 100;
+                                rsResult.get_Fields("DueState").Value = BasicFunctions.IIf((rsResult.get_Fields("HiddenCompleted").lValue == 0) &&
+                                     (rsResult.get_Fields("HiddenCommission").cValue * cRate / 100 - rsResult.get_Fields("HiddenPaymentSum").cValue != 0), -1, 0);
+                                rsResult.get_Fields("Commission").Value = rsResult.get_Fields("HiddenCommission").cValue * cRate / 100;
                                 break;
                         }
                     // Subtract what has already been paid. With the example above and 50 already
                     // paid, 70 remains payable.
-                    rsResult.Fields["Commission"].Value = rsResult.Fields["Commission"].cValue - rsResult.Fields["HiddenPaymentSum"].cValue;
+                    rsResult.get_Fields("Commission").Value = rsResult.get_Fields("Commission").cValue - rsResult.get_Fields("HiddenPaymentSum").cValue;
 
                     int iRepID;
                     iRepID = rsResult["RepresentativeID"].lValue;

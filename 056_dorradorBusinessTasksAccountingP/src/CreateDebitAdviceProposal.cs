@@ -81,23 +81,23 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 					sBatchDesc = sBatchDesc + " / " + oParam.sCurrUnit;
 
 				DynamicObject oDO = new DynamicObject();
-				oDO["BatchID"] = lBatchID;
-				oDO["BatchDesc"] = sBatchDesc;
-				oDO["BatchNumber"] = sBatchNo;
-				oDO["BankAccountID"] = oParam.lBankAccountID;
-				oDO["DivisionNumber"] = oClientInfo.oClientProperties.lDivisionNr;
-				oDO["CreationDate"] = DateTime.Now;
-				oDO["CreationUser"] = oClientInfo.oClientProperties.sCurrentUser;
-				oDO["BatchState"] = DataTypeFunctions.glCInt(nBatchState);
-				oDO["BookingDate"] = oParam.dtBookingDate;
-				oDO["DueDate"] = oParam.dtDueDate;
-				oDO["DueToDate"] = oParam.dtDueToDate;
+				oDO.set_Prop("BatchID", lBatchID);
+				oDO.set_Prop("BatchDesc", sBatchDesc);
+				oDO.set_Prop("BatchNumber", sBatchNo);
+				oDO.set_Prop("BankAccountID", oParam.lBankAccountID);
+				oDO.set_Prop("DivisionNumber", oClientInfo.oClientProperties.lDivisionNr);
+				oDO.set_Prop("CreationDate", DateTime.Now);
+				oDO.set_Prop("CreationUser", oClientInfo.oClientProperties.sCurrentUser);
+				oDO.set_Prop("BatchState", DataTypeFunctions.glCInt(nBatchState));
+				oDO.set_Prop("BookingDate", oParam.dtBookingDate);
+				oDO.set_Prop("DueDate", oParam.dtDueDate);
+				oDO.set_Prop("DueToDate", oParam.dtDueToDate);
 
 				// The raw parameters are stored with the batch because later steps rebuild the
 				// filters from this column rather than from sParams.
-				oDO["ProposalParams"] = sParams;
-				oDO["SEPAAdviceType"] = oParam.lSEPAAdviceType;
-				oDO["SEPASequenceType"] = oParam.lSEPASequenceType;
+				oDO.set_Prop("ProposalParams", sParams);
+				oDO.set_Prop("SEPAAdviceType", oParam.lSEPAAdviceType);
+				oDO.set_Prop("SEPASequenceType", oParam.lSEPASequenceType);
 				if (PaymentProposalTools.bInsertDynamicObject(oClientInfo, oDO, "tdDebitAdviceBatches"))
 					ClientValues.gbSetClientValue(oClientInfo, "CreatedDebitAdviceProposalBatchID", lBatchID);
 				else

@@ -53,17 +53,17 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                     sBatchDesc = sBatchDesc + " / " + oProposalParams.sCurrUnit;
 
                 DynamicObject result = new DynamicObject();
-                result["BatchID"] = lBatchID;
-                result["BatchDesc"] = sBatchDesc;
-                result["BatchNumber"] = sBatchNumber;
-                result["BankAccountID"] = oProposalParams.lBankAccountID;
-                result["DivisionNumber"] = oClientInfo.oClientProperties.lDivisionNr;
-                result["CreationDate"] = DateTime.Now;
-                result["CreationUser"] = oClientInfo.oClientProperties.sCurrentUser;
-                result["BatchState"] = DataTypeFunctions.glCInt(sBatchState);
-                result["BookingDate"] = oProposalParams.dtBookingDate;
-                result["DueDate"] = oProposalParams.dtDueDate;
-                result["ProposalParams"] = sParams;
+                result.set_Prop("BatchID", lBatchID);
+                result.set_Prop("BatchDesc", sBatchDesc);
+                result.set_Prop("BatchNumber", sBatchNumber);
+                result.set_Prop("BankAccountID", oProposalParams.lBankAccountID);
+                result.set_Prop("DivisionNumber", oClientInfo.oClientProperties.lDivisionNr);
+                result.set_Prop("CreationDate", DateTime.Now);
+                result.set_Prop("CreationUser", oClientInfo.oClientProperties.sCurrentUser);
+                result.set_Prop("BatchState", DataTypeFunctions.glCInt(sBatchState));
+                result.set_Prop("BookingDate", oProposalParams.dtBookingDate);
+                result.set_Prop("DueDate", oProposalParams.dtDueDate);
+                result.set_Prop("ProposalParams", sParams);
 
                 // The batch id is kept as a client value so the later steps find it; 0 marks a
                 // failed insert and makes close report an error.
@@ -93,8 +93,8 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                     sResult = "OK$;$" + lBatchID.ToString();
                     // Information an User OE weiterleiten
                     DynamicObject oProposalParams = new DynamicObject();
-                    oProposalParams["BatchID"] = lBatchID;
-                    oProposalParams["Params"] = sParams;
+                    oProposalParams.set_Prop("BatchID", lBatchID);
+                    oProposalParams.set_Prop("Params", sParams);
                     SysEvents.gbRaiseAfterEventObject(oClientInfo, "CreatePaymentProposal", "CloseServerProcess", "", oProposalParams);
                 }
                 else

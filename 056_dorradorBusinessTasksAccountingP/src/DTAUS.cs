@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
          DateTime dToday = DateTime.Today;
          // Absenderbank
          string sAbsBLZ;
-         sAbsBLZ = DataMethods.gsGetDBValue(oClientInfo, "BankNumber", "tdBankAccounts", "BankAccountID=" + oPara.get_lProp("BankAccountID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+         sAbsBLZ = DataMethods.gsGetDBValue(oClientInfo, "BankNumber", "tdBankAccounts", "BankAccountID=" + oPara.get_lProp("BankAccountID", 0), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
          // Spaces are stripped before the length check, so a bank code entered as "123 456 78"
          // still passes as 8 digits.
          sAbsBLZ = StringFunctions.Replace(sAbsBLZ, " ", "", true);
@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             return;
          }
          string sAbsKtonr;
-         sAbsKtonr = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdBankAccounts", "BankAccountID=" + oPara.get_lProp("BankAccountID", 0),  "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+         sAbsKtonr = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdBankAccounts", "BankAccountID=" + oPara.get_lProp("BankAccountID", 0),  "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
          sAbsKtonr = StringFunctions.Replace(sAbsKtonr, " ", "", true);
          if (StringFunctions.Len(sAbsKtonr) < 1)
          {
@@ -85,13 +85,13 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
          #endregion
          #region "Beleg A-Satz"
          string sBatchNumberSender;
-         sBatchNumberSender = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber","tdPaymentBatches","BatchID=" + BatchID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+         sBatchNumberSender = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber","tdPaymentBatches","BatchID=" + BatchID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
          // Padded with spaces and cut to 10 characters so the batch number has a fixed width; the
          // spaces are stripped again before it becomes the file name.
          sBatchNumberSender = StringFunctions.Left(sBatchNumberSender + "         ",10); 	//10 Stellen für Beleg
          // --------- Name des Absenders kommt aus der Datenbank-Beschreibung ---------------
          string sAbsSectionName;
-         sAbsSectionName = msConvertName(oClientInfo, GeneralProperties.gsGetGeneralProperty(oClientInfo, "DatabaseDesc", null, 0, PublicEnums.wfConvLevel.DivisionConvLevel));
+         sAbsSectionName = msConvertName(oClientInfo, GeneralProperties.gsGetGeneralProperty(oClientInfo, "DatabaseDesc", null, 0, Sys.Data.PublicEnums.wfConvLevel.DivisionConvLevel));
          // The sender name fills a fixed 27-character field: shorter names are space-padded,
          // longer ones cut off.
          sAbsSectionName = StringFunctions.Left(sAbsSectionName + new string(Convert.ToChar(" "), 27), 27);
@@ -146,7 +146,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
          #endregion
          #region "C-Sätze"
          Recordset rsPymt;
-         rsPymt = DataMethods.grsGetDBRecordset(oClientInfo, "*","tdPaymentBatchPos","BatchID=" + BatchID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+         rsPymt = DataMethods.grsGetDBRecordset(oClientInfo, "*","tdPaymentBatchPos","BatchID=" + BatchID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
          // An empty batch still yields an A and an E record with zero count and zero totals.
          while (!rsPymt.EOF)
          {
@@ -156,14 +156,14 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                                                             + " INNER JOIN tdOpenItemsCredMain o "
                                                             + "    ON o.SupplierID=s.SupplierID"
                                                             , "o.OpenItemID=" + rsPymt["OpenItemID"].lValue,"",
-                                                            PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                            Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             //'  Empfängerbankdaten holen
             var rsBankData = DataMethods.grsGetDBRecordset(oClientInfo, "BankNumber,BankAccountNumber,BankAccountOwner",
                                                                         "tdBankDataS", 
                                                                         "BankDataID=" + rsPymt["SupplierBankID"].lValue,
                                                                         "",
                                                                         "", 
-                                                                        PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                                        Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // A position without a payee bank aborts the whole file, not just that position.
             if (rsBankData.EOF)
             {	// Wenn es für die Kreditoren keine Empfängerbank gibt, wird ein Fehler generiert
@@ -190,7 +190,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 																	+ "  ON o.SupplierID=s.SupplierID",
 																  "o.OpenItemID=" + rsPymt["OpenItemID"].lValue, 
 																  "", 
-																  PublicEnums.wfEnumDataSources.wfDataSourceData);
+																  Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			
             sEmpfBankName = msConvertName(oClientInfo, sEmpfBankName);
             // The check runs after conversion, because conversion can strip every character of a
@@ -235,14 +235,14 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 																		   "tdDebitAdviceBaseData", 
 																			"BaseDataName='PaymentDesc' AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, 
 																		   "", 
-																		   PublicEnums.wfEnumDataSources.wfDataSourceData);
+																		   Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // With neither a position text nor a default, the purpose falls back to the open item
             // number alone.
             if (strPurpose.bIsNullOrEmpty())
             	strPurpose = "$1";
 
             // Every "$1" in the purpose is replaced by the open item number of this position.
-            strPurpose = StringFunctions.Replace(strPurpose, "$1", DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsCredMain", "OpenItemID=" + rsPymt["OpenItemID"].lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
+            strPurpose = StringFunctions.Replace(strPurpose, "$1", DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsCredMain", "OpenItemID=" + rsPymt["OpenItemID"].lValue, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData), true);
             // The currency check runs after the purpose lookups, so a non-euro position still
             // costs those queries before it aborts the file.
             if (rsPymt["CurrUnit"].sValue != "EUR")
@@ -394,7 +394,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             FastString fsS = new FastString();
             fsS.bAppend("<OutputReportData>" + StringFunctions.vbCrLf());
             fsS.bAppend("<BatchNumber>");
-            fsS.bAppend(DataMethods.gsGetDBValue(oClientInfo, "BatchNumber",  "tdPaymentBatches", sCondition,"", PublicEnums.wfEnumDataSources.wfDataSourceData));
+            fsS.bAppend(DataMethods.gsGetDBValue(oClientInfo, "BatchNumber",  "tdPaymentBatches", sCondition,"", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
             fsS.bAppend("</BatchNumber>" + StringFunctions.vbCrLf());// 'Name der Diskette:
             // The creation date is written here, not the booking date, although the tag is named
             // BookingDate.
@@ -435,7 +435,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 		{
          // Defaults to false, so purpose texts are converted only when the property is switched
          // on.
-         return GeneralProperties.gbGetGeneralProperty(oClientInfo, "DTAUS_Replace_DescText", false, oClientInfo.oClientProperties.lDivisionNr, PublicEnums.wfConvLevel.DivisionConvLevel);
+         return GeneralProperties.gbGetGeneralProperty(oClientInfo, "DTAUS_Replace_DescText", false, oClientInfo.oClientProperties.lDivisionNr, Sys.Data.PublicEnums.wfConvLevel.DivisionConvLevel);
       }
 
       /// <summary>
@@ -453,7 +453,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
          int lConvertType;
          // -1 spells umlauts out in two letters, 2 maps them to single replacement characters, 0
          // skips the character filter below.
-         lConvertType = GeneralProperties.glGetGeneralProperty(oClientInfo, "DTAUS_Replace_Chars", null, oClientInfo.oClientProperties.lDivisionNr, PublicEnums.wfConvLevel.DivisionConvLevel);
+         lConvertType = GeneralProperties.glGetGeneralProperty(oClientInfo, "DTAUS_Replace_Chars", null, oClientInfo.oClientProperties.lDivisionNr, Sys.Data.PublicEnums.wfConvLevel.DivisionConvLevel);
          if (lConvertType == -1)	// Konvertieren mit Basic-Charset
          {
             // Runs after upper-casing, so lower-case umlauts are caught too; "ß" is untouched by

@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             dtToday = DateTime.Today;
 
             //BLZ des Finanzinstituts
-            sBLZ = DataMethods.gsGetDBValue(oClientInfo, "BankNumber", "tdBankAccounts", "BankAccountID=" + oDynObject.get_lProp("BankAccountID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            sBLZ = DataMethods.gsGetDBValue(oClientInfo, "BankNumber", "tdBankAccounts", "BankAccountID=" + oDynObject.get_lProp("BankAccountID", 0), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Spaces are removed before the length check, so a formatted value such as "123 456
             // 78" counts as 8 characters.
             sBLZ = StringFunctions.Replace(sBLZ, " ", "", true);
@@ -85,7 +85,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             };
 
             //Kto des Finanzinstituts
-            sKto = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdBankAccounts", "BankAccountID=" + oDynObject.get_lProp("BankAccountID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            sKto = DataMethods.gsGetDBValue(oClientInfo, "AccountNumber", "tdBankAccounts", "BankAccountID=" + oDynObject.get_lProp("BankAccountID", 0), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             sKto = StringFunctions.Replace(sKto, " ", "", true);
 
             // Only emptiness is checked here. The padding below cuts longer numbers to their last
@@ -119,7 +119,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             DateTime argvalue = oDynObject.get_dtProp("BookingDate", DateTime.MinValue);
 
             //Batchnummer (10 Stellen LLU)
-            sBatchNr = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdDebitAdviceBatches", "BatchID=" + lBatchID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            sBatchNr = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdDebitAdviceBatches", "BatchID=" + lBatchID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Pads to exactly 10 characters with trailing spaces, for example "AB12" becomes "AB12
             // ". The padding is stripped again when the file name is built.
             sBatchNr = StringFunctions.Left(sBatchNr + "         ", 10);
@@ -160,15 +160,15 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 
             // Each batch position becomes one C record. An empty batch still writes the header and
             // a trailer with a count of 0 and zero sums.
-            oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDebitAdviceBatchPos", "BatchID=" + lBatchID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            oRS = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDebitAdviceBatchPos", "BatchID=" + lBatchID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!(oRS.EOF == true))
             {
                 //Kunde aus dem Posten ermitteln
-                sKundNr = DataMethods.gsGetDBValue(oClientInfo, "s.CustomerNumber", " tdCustomers s " + " INNER JOIN tdOpenItemsDebtMain o ON o.CustomerID=s.CustomerID ", "o.OpenItemID=" + oRS["OpenItemID"].lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                sKundNr = DataMethods.gsGetDBValue(oClientInfo, "s.CustomerNumber", " tdCustomers s " + " INNER JOIN tdOpenItemsDebtMain o ON o.CustomerID=s.CustomerID ", "o.OpenItemID=" + oRS["OpenItemID"].lValue, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 //Kundenbank
-                oRS2 = DataMethods.grsGetDBRecordset(oClientInfo, "BankNumber,BankAccountNumber,BankAccountOwner,DebitAdviceAllowed", "tdBankData", "BankDataID=" + oRS["CustomerBankID"].lValue, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                oRS2 = DataMethods.grsGetDBRecordset(oClientInfo, "BankNumber,BankAccountNumber,BankAccountOwner,DebitAdviceAllowed", "tdBankData", "BankDataID=" + oRS["CustomerBankID"].lValue, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 bool argbValue = false;
                 if (oRS2.EOF)
                 {
@@ -189,7 +189,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 };
 
                 // Falls leer, dann von der Adresse nehmen
-                if (sKundNam.bIsNullOrEmpty()) sKundNam = DataMethods.gsGetDBValue(oClientInfo, "a.Name1", "tdAddresses a INNER JOIN tdCustomers s ON a.AddressID=s.AddressID " + " INNER JOIN tdOpenItemsDebtMain o ON o.CustomerID=s.CustomerID ", "o.OpenItemID=" + oRS["OpenItemID"].lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (sKundNam.bIsNullOrEmpty()) sKundNam = DataMethods.gsGetDBValue(oClientInfo, "a.Name1", "tdAddresses a INNER JOIN tdCustomers s ON a.AddressID=s.AddressID " + " INNER JOIN tdOpenItemsDebtMain o ON o.CustomerID=s.CustomerID ", "o.OpenItemID=" + oRS["OpenItemID"].lValue, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 //Namen Konvertieren
                 sKundNam = msConvertName(oClientInfo, sKundNam);
@@ -236,13 +236,13 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 sZweck = oRS["DebitAdviceDesc"].sValue;
 
                 // Falls leer: einstellen
-                if (sZweck.bIsNullOrEmpty()) sZweck = DataMethods.gsGetDBValue(oClientInfo, "BaseDataValue", "tdDebitAdviceBaseData", "BaseDataName='DebitAdviceDesc' AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (sZweck.bIsNullOrEmpty()) sZweck = DataMethods.gsGetDBValue(oClientInfo, "BaseDataValue", "tdDebitAdviceBaseData", "BaseDataName='DebitAdviceDesc' AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // Falls immer noch leer: Default
                 if (sZweck.bIsNullOrEmpty()) sZweck = "$1";
 
                 // $1 ersetzen mit Rechnungsnummer
-                sZweck = StringFunctions.Replace(sZweck, "$1", DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + oRS["OpenItemID"].lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
+                sZweck = StringFunctions.Replace(sZweck, "$1", DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + oRS["OpenItemID"].lValue, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData), true);
 
                 //Zweck (27 Stellen L)
                 if (mbReplaceDesc(oClientInfo))
@@ -354,7 +354,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             // property.
             oFastString.bAppend("<OutputReportData>" + StringFunctions.vbCrLf());
             oFastString.bAppend("<BatchNumber>");
-            oFastString.bAppend(DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdDebitAdviceBatches", sTemp, "", PublicEnums.wfEnumDataSources.wfDataSourceData));
+            oFastString.bAppend(DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdDebitAdviceBatches", sTemp, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
             oFastString.bAppend("</BatchNumber>" + StringFunctions.vbCrLf());
             oFastString.bAppend("<BookingDate>");
             oFastString.bAppend(dtToday.ToString("ddMMyy"));

@@ -39,7 +39,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 //hier einschr채nken
                 sWhere += @" AND SumPosID is NULL AND ProcessFlag=2";
             //Positionen, die versendet werden sollen
-                FastRecordset rs = DataMethods.gfrsGetFastRecordset(oClientInfo, "PosID", "tdDebitAdviceBatchPos", sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
+                FastRecordset rs = DataMethods.gfrsGetFastRecordset(oClientInfo, "PosID", "tdDebitAdviceBatchPos", sWhere,"","",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 StringBuilder oSb = new StringBuilder();
                 if (!rs.EOF)
                 {
@@ -76,11 +76,11 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 String sWhereCondition = "PosID=" + lPosId;
                 // The address comes through position, open debit item and customer; with no match
                 // it falls back to 0.
-                int lAddressID = DataMethods.glGetDBValue(oClientInfo, "s.AddressID", sWhere, sWhereCondition,0,PublicEnums.wfEnumDataSources.wfDataSourceData);
+                int lAddressID = DataMethods.glGetDBValue(oClientInfo, "s.AddressID", sWhere, sWhereCondition,0,Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // Only a contact flagged UseForDebitAdvice = -1 is looked up; with none found
                 // lContactId is 0.
                 sWhereCondition = "UseForDebitAdvice=-1 AND AddressID=" + lAddressID;
-                var lContactId = DataMethods.glGetDBValue(oClientInfo, "ContactID", "tdContacts", sWhereCondition, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                var lContactId = DataMethods.glGetDBValue(oClientInfo, "ContactID", "tdContacts", sWhereCondition, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 var sToEMail = DebitAdviceBaseData.sEMail(oClientInfo, lAddressID, lContactId);
                 // Recipients without an address containing "@" are skipped silently and counted
                 // neither as sent nor as failed.
@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                         // milliseconds; 0 or a missing row means no pause.
                         var delay = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties",
                                       "UserID='ALL' AND PropertyName='MassMailDelay'", 0,
-                                      PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                      Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         if (delay > 0)
                             System.Threading.Thread.Sleep(delay);
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                         // Placeholder content is only built when the template text actually
                         // contains the token, which avoids rendering the positions table for
                         // nothing.
-                        if (DataMethods.gbDBExists(oClientInfo, "1","tdMailTemplateTexts", "CHARINDEX('$PaymentPositions$',TemplateText)>0 AND MailTemplateID=" + lTemplateID, PublicEnums.wfEnumDataSources.wfDataSourceData))
+                        if (DataMethods.gbDBExists(oClientInfo, "1","tdMailTemplateTexts", "CHARINDEX('$PaymentPositions$',TemplateText)>0 AND MailTemplateID=" + lTemplateID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                         {
                             // An empty HTML result leaves the arrays null, so $PaymentPositions$
                             // is not passed to the mail.
@@ -127,12 +127,12 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 
                         }
 
-                        if (DataMethods.gbDBExists(oClientInfo, "1","tdMailTemplateTexts", "CHARINDEX('$DueDate$',TemplateText)>0 AND MailTemplateID=" + lTemplateID, PublicEnums.wfEnumDataSources.wfDataSourceData))
+                        if (DataMethods.gbDBExists(oClientInfo, "1","tdMailTemplateTexts", "CHARINDEX('$DueDate$',TemplateText)>0 AND MailTemplateID=" + lTemplateID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                         {
                             // The due date comes from the batch joined to this position; a missing
                             // row returns new DateTime(0), which equals DateTime.MinValue and is
                             // skipped below.
-                            DateTime dtDueDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(DueDate)", "tdDebitAdviceBatches pb INNER JOIN tdDebitAdviceBatchPos pbp ON pb.BatchID=pbp.BatchID", "PosID=" + lPosId, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
+                            DateTime dtDueDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(DueDate)", "tdDebitAdviceBatches pb INNER JOIN tdDebitAdviceBatchPos pbp ON pb.BatchID=pbp.BatchID", "PosID=" + lPosId, new DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                             if (dtDueDate > DateTime.MinValue)
                             {
                                 // The arrays are non-null here only when $PaymentPositions$ set

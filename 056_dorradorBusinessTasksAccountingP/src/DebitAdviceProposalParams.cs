@@ -209,20 +209,20 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 		public bool bSave(ClientInfo oClientInfo)
 		{
 			DynamicObject oDO = new DynamicObject();
-			oDO["CustomerFromExt"] = sCustomerFrom;
-			oDO["CustomerToExt"] = sCustomerTo;
-			oDO["CustomerGroup"] = sCustomerGroup;
-			oDO["SubGroups"] = bSubGroups;
-			oDO["CurrUnit"] = sCurrUnit;
-			oDO["BookingDate"] = dtBookingDate;
-			oDO["DueDate"] = dtDueDate;
-			oDO["BookingText"] = sBookingText;
-			oDO["DebitAdviceDesc"] = sDebitAdviceDesc;
-			oDO["CollectionType"] = sCollectionType;
-			oDO["AllDivisions"] = bAllDivisions;
-			oDO["SEPAAdviceType"] =    lSEPAAdviceType;
-			oDO["SEPASequenceType"] = lSEPASequenceType;
-			oDO["MaxAmount"] = cMaxAmount;
+			oDO.set_Prop("CustomerFromExt", sCustomerFrom);
+			oDO.set_Prop("CustomerToExt", sCustomerTo);
+			oDO.set_Prop("CustomerGroup", sCustomerGroup);
+			oDO.set_Prop("SubGroups", bSubGroups);
+			oDO.set_Prop("CurrUnit", sCurrUnit);
+			oDO.set_Prop("BookingDate", dtBookingDate);
+			oDO.set_Prop("DueDate", dtDueDate);
+			oDO.set_Prop("BookingText", sBookingText);
+			oDO.set_Prop("DebitAdviceDesc", sDebitAdviceDesc);
+			oDO.set_Prop("CollectionType", sCollectionType);
+			oDO.set_Prop("AllDivisions", bAllDivisions);
+			oDO.set_Prop("SEPAAdviceType", lSEPAAdviceType);
+			oDO.set_Prop("SEPASequenceType", lSEPASequenceType);
+			oDO.set_Prop("MaxAmount", cMaxAmount);
 
 			string sXML = DynamicObjectTools.gsXml(oDO);
 			ClientValues.gbSetClientValue(oClientInfo, "DebitAdviceProposalParams", sXML);

@@ -87,7 +87,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             sClause = "BatchID=" + lBatchID.ToString();
             // A batch already marked executed is refused before any transaction opens, so a batch
             // is never processed twice.
-            if (DataMethods.gbDBExists(oClientInfo, "1", "tdDebitAdviceBatches", sClause.gsClauseAnd("BatchState=-1"), wfEnumDataSources.wfDataSourceData))
+            if (DataMethods.gbDBExists(oClientInfo, "1", "tdDebitAdviceBatches", sClause.gsClauseAnd("BatchState=-1"), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Der Stapel wurde bereits ausgeführt."));
                 return false;
@@ -175,7 +175,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 // non-zero mode books via a cash-transfer account.
                 if (lBookingMode == 2)
                 {
-                    lAccountNumber = DataMethods.glGetDBValue(oClientInfo, "ImpersonalAccountID", "tdBankAccounts ba INNER JOIN tdImpersonalAccounts ia ON ia.AccountID=ba.ImpersonalAccountID", "BankAccountID=" + lBankAccountID.ToString(), 0, wfEnumDataSources.wfDataSourceData);
+                    lAccountNumber = DataMethods.glGetDBValue(oClientInfo, "ImpersonalAccountID", "tdBankAccounts ba INNER JOIN tdImpersonalAccounts ia ON ia.AccountID=ba.ImpersonalAccountID", "BankAccountID=" + lBankAccountID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // With bIgnoreErrors set, a missing account is tolerated, and bookings then
                     // run with account number 0.
                     if (lAccountNumber == 0)
@@ -192,9 +192,9 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 {
                     // The debit-advice cash-transfer account is tried first. If it resolves to 0,
                     // the general cash-transfer account of the same house bank is used.
-                    lAccountNumber = DataMethods.glGetDBValue(oClientInfo, "DebitAdviceCashTransferAccountID", "tdBankAccounts ba INNER JOIN tdImpersonalAccounts ia ON ia.AccountID=ba.CashTransferAccountID", "BankAccountID=" + lBankAccountID.ToString(), 0, wfEnumDataSources.wfDataSourceData);
+                    lAccountNumber = DataMethods.glGetDBValue(oClientInfo, "DebitAdviceCashTransferAccountID", "tdBankAccounts ba INNER JOIN tdImpersonalAccounts ia ON ia.AccountID=ba.CashTransferAccountID", "BankAccountID=" + lBankAccountID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lAccountNumber == 0)
-                        lAccountNumber = DataMethods.glGetDBValue(oClientInfo, "CashTransferAccountID", "tdBankAccounts ba INNER JOIN tdImpersonalAccounts ia ON ia.AccountID=ba.CashTransferAccountID", "BankAccountID=" + lBankAccountID.ToString(), 0, wfEnumDataSources.wfDataSourceData);
+                        lAccountNumber = DataMethods.glGetDBValue(oClientInfo, "CashTransferAccountID", "tdBankAccounts ba INNER JOIN tdImpersonalAccounts ia ON ia.AccountID=ba.CashTransferAccountID", "BankAccountID=" + lBankAccountID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (lAccountNumber == 0)
                     {
                         if (!bIgnoreErrors)
@@ -206,9 +206,9 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                     }
                 }
 
-                int lBookDivID = DataMethods.glGetDBValue(oClientInfo, "DivisionNumber", "tdDebitAdviceBatches", sClause, 0, wfEnumDataSources.wfDataSourceData);
-                sBookingNumber = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdDebitAdviceBatches", sClause, "", wfEnumDataSources.wfDataSourceData);
-                Recordset rsGiro = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDebitAdviceBatchPos", sClause, "", "", wfEnumDataSources.wfDataSourceData);
+                int lBookDivID = DataMethods.glGetDBValue(oClientInfo, "DivisionNumber", "tdDebitAdviceBatches", sClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                sBookingNumber = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdDebitAdviceBatches", sClause, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                Recordset rsGiro = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDebitAdviceBatchPos", sClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // The FMS edition books through the FMS open-item booking, which also takes the
                 // division, the completion account and the booking text. Without FMS, the simpler
                 // payment entry is used.
@@ -218,7 +218,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                     // Booking number type 1 uses each position's open item number. Otherwise the
                     // batch number, read once above, is used for all positions.
                     if (DebitAdviceBaseData.lBookingNumberType(oClientInfo) == 1)
-                        sBookingNumber = DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + rsGiro["OpenItemID"].lValue.ToString(), "", wfEnumDataSources.wfDataSourceData);
+                        sBookingNumber = DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + rsGiro["OpenItemID"].lValue.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     bool bSuccess;
                     // The booking date is passed both as the booking date and as the final date
@@ -255,7 +255,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             else
             {
                 // Einzug ohne Buchung, Einzüge als erfolgreich markieren
-                Recordset rsGiro = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDebitAdviceBatchPos", sClause, "", "", wfEnumDataSources.wfDataSourceData);
+                Recordset rsGiro = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdDebitAdviceBatchPos", sClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rsGiro.EOF)
                 {
                     {

@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal {
 
 			// BatchState -1 marks an executed batch. It is set at the end of this method, so a
 			// batch can run only once.
-			if (DataMethods.gbDBExists(oClientInfo, "1", "tdPaymentDebtBatches", "BatchState=-1 AND BatchID=" + lBatchID.ToString(), PublicEnums.wfEnumDataSources.wfDataSourceData)) {
+			if (DataMethods.gbDBExists(oClientInfo, "1", "tdPaymentDebtBatches", "BatchState=-1 AND BatchID=" + lBatchID.ToString(), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) {
 				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Der Stapel wurde bereits ausgeführt."));
 				return false;
 			}
@@ -98,15 +98,15 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal {
 				int lImpAccountID;
 				string sVoucher;
 
-				int lDivisionNumber = DataMethods.glGetDBValue(oClientInfo, "DivisionNumber", "tdPaymentDebtBatches", "BatchID=" + lBatchID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+				int lDivisionNumber = DataMethods.glGetDBValue(oClientInfo, "DivisionNumber", "tdPaymentDebtBatches", "BatchID=" + lBatchID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				// The batch number is the default voucher for every line.
-				sVoucher = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentDebtBatches", "BatchID=" + lBatchID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				sVoucher = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentDebtBatches", "BatchID=" + lBatchID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				// Bank mode books against the house bank's impersonal account. Every other
 				// non-zero mode uses the cash transfer account. The INNER JOIN yields 0 when the
 				// referenced account row is missing.
 				if (lBookingMode == (int)BaseData.enPaymentDebtBookingModes.Bank) {
-					lImpAccountID = DataMethods.glGetDBValue(oClientInfo, "ImpersonalAccountID", "tdBankAccounts ba INNER JOIN tdImpersonalAccounts ia ON ia.AccountID=ba.ImpersonalAccountID", "BankAccountID=" + lBankAccountID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+					lImpAccountID = DataMethods.glGetDBValue(oClientInfo, "ImpersonalAccountID", "tdBankAccounts ba INNER JOIN tdImpersonalAccounts ia ON ia.AccountID=ba.ImpersonalAccountID", "BankAccountID=" + lBankAccountID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (lImpAccountID == 0) {
 						oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
 						oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Das Sachkonto für die Hausbank konnte nicht ermittelt werden."));
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal {
 					}
 				}
 				else {
-					lImpAccountID = DataMethods.glGetDBValue(oClientInfo, "CashTransferAccountID", "tdBankAccounts ba INNER JOIN tdImpersonalAccounts ia ON ia.AccountID=ba.CashTransferAccountID", "BankAccountID=" + lBankAccountID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+					lImpAccountID = DataMethods.glGetDBValue(oClientInfo, "CashTransferAccountID", "tdBankAccounts ba INNER JOIN tdImpersonalAccounts ia ON ia.AccountID=ba.CashTransferAccountID", "BankAccountID=" + lBankAccountID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (lImpAccountID == 0) {
 						oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
 						oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Das Sachkonto Geldtransit für die Hausbank konnte nicht ermittelt werden."));
@@ -122,12 +122,12 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal {
 					}
 				}
 
-				oBatchPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPaymentDebtBatchPos", "BatchID=" + lBatchID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				oBatchPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPaymentDebtBatchPos", "BatchID=" + lBatchID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				while (!oBatchPos.EOF) {
 					// With OpenItemNr numbering, each line's voucher is replaced by its own open
 					// item number.
-					if (PaymentDebtBaseData.lBookingNumberType(oClientInfo) == (int)BaseData.enDebitorBookingNumberTypes.OpenItemNr) sVoucher = DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + oBatchPos["OpenItemID"].lValue.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+					if (PaymentDebtBaseData.lBookingNumberType(oClientInfo) == (int)BaseData.enDebitorBookingNumberTypes.OpenItemNr) sVoucher = DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + oBatchPos["OpenItemID"].lValue.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					if (bAccounting) {
 						booked = OpenItemBooking.gbBookPaymentDebt(oClientInfo, //Sys-Kennung
@@ -184,7 +184,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal {
 			else {
 
 				Recordset oBatchPos;
-				oBatchPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPaymentDebtBatchPos", "BatchID=" + lBatchID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				oBatchPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPaymentDebtBatchPos", "BatchID=" + lBatchID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				// Without booking, every remaining line is only flagged as processed.
 				while (!oBatchPos.EOF) {

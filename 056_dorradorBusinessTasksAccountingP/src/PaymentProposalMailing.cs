@@ -39,7 +39,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             //hier einschr채nken
             sWhere += @" AND SumPosID is NULL AND ProcessFlag=2";
             //Positionen, die versendet werden sollen
-            FastRecordset rs = DataMethods.gfrsGetFastRecordset(oClientInfo, "PosID", "tdPaymentBatchPos", sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            FastRecordset rs = DataMethods.gfrsGetFastRecordset(oClientInfo, "PosID", "tdPaymentBatchPos", sWhere, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             StringBuilder oSb = new StringBuilder();
             if (!rs.EOF)
             {
@@ -75,10 +75,10 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             String sWhere = "tdPaymentBatchPos p INNER JOIN tdOpenItemsCredMain oi ON p.OpenItemID=oi.OpenItemID " +
                             " INNER JOIN tdSuppliers s ON oi.SupplierID=s.SupplierID";
             String sWhereCondition = "PosID=" + lPosId;
-            int lAddressID = DataMethods.glGetDBValue(oClientInfo, "s.AddressID", sWhere, sWhereCondition, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            int lAddressID = DataMethods.glGetDBValue(oClientInfo, "s.AddressID", sWhere, sWhereCondition, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The contact flag UseForDebitAdvice = -1 is also used for payment mails here.
             sWhereCondition = "UseForDebitAdvice=-1 AND AddressID=" + lAddressID;
-            int lContactId = DataMethods.glGetDBValue(oClientInfo, "ContactID", "tdContacts", sWhereCondition, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            int lContactId = DataMethods.glGetDBValue(oClientInfo, "ContactID", "tdContacts", sWhereCondition, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             string sToEMail = PaymentBaseData.sEMail(oClientInfo, lAddressID, lContactId);
 
             // Without a usable address the item is skipped and neither counter changes.
@@ -91,7 +91,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 {
                     var delay = DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties",
                                   "UserID='ALL' AND PropertyName='MassMailDelay'", 0,
-                                  PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                  Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (delay > 0)
                         System.Threading.Thread.Sleep(delay);
@@ -108,7 +108,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 {
                     // The positions table is only rendered when the template contains
                     // $PaymentPositions$.
-                    if (DataMethods.gbDBExists(oClientInfo,"1","tdMailTemplateTexts", "CHARINDEX('$PaymentPositions$',TemplateText)>0 AND MailTemplateID=" + lTemplateID, PublicEnums.wfEnumDataSources.wfDataSourceData))
+                    if (DataMethods.gbDBExists(oClientInfo,"1","tdMailTemplateTexts", "CHARINDEX('$PaymentPositions$',TemplateText)>0 AND MailTemplateID=" + lTemplateID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         String sHtmPaymentPositions =  ProposalMailingTools.msGetPaymentPositionsHtml(oClientInfo,ProposalMailingTools.rsGetPaymentPositionsRecordset(oClientInfo, lPosId));
                         if (!string.IsNullOrEmpty(sHtmPaymentPositions))
@@ -118,11 +118,11 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                         }
                     }
 
-                    if (DataMethods.gbDBExists(oClientInfo, "1", "tdMailTemplateTexts", "CHARINDEX('$DueDate$',TemplateText)>0 AND MailTemplateID=" + lTemplateID, PublicEnums.wfEnumDataSources.wfDataSourceData))
+                    if (DataMethods.gbDBExists(oClientInfo, "1", "tdMailTemplateTexts", "CHARINDEX('$DueDate$',TemplateText)>0 AND MailTemplateID=" + lTemplateID, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         // The latest DueDate across batch and position is used. The fallback new
                         // DateTime(0) equals MinValue and suppresses the placeholder.
-                        DateTime dtDueDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(DueDate)", "tdPaymentBatches pb INNER JOIN tdPaymentBatchPos pbp ON pb.BatchID=pbp.BatchID", "PosID=" + lPosId, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        DateTime dtDueDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(DueDate)", "tdPaymentBatches pb INNER JOIN tdPaymentBatchPos pbp ON pb.BatchID=pbp.BatchID", "PosID=" + lPosId, new DateTime(0), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (dtDueDate > DateTime.MinValue)
                         {
                             // Non-null arrays can only come from the positions step with length 1,
@@ -397,7 +397,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
         {
             // A missing batch or empty ProposalParams still yields a valid object with default
             // values.
-            string sParams = DataMethods.gsGetDBValue(oClientInfo, "ProposalParams", "tdPaymentDebtBatches", "BatchID=" + lBatchID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            string sParams = DataMethods.gsGetDBValue(oClientInfo, "ProposalParams", "tdPaymentDebtBatches", "BatchID=" + lBatchID, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             mbValid = true;
             if (sParams.Length > 0)
                 InitValues(oClientInfo, sParams);

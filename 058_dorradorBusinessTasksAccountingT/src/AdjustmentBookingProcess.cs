@@ -36,7 +36,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             // Only temp rows of the current user with ID2=-1 and this temp type are processed; the
             // same filter is used in bGetItemList and bProcessItem.
             string sFilter = "UserInitials=@UserName AND ID2=-1 AND TempType=" + "AdjustmentBookingCreate".gs2Sql();
-            if (!DataMethods.gbDBExistsPQ(oClientInfo, "MainID", "tsTempGeneral", sFilter, oParamsTempGen, PublicEnums.wfEnumDataSources.wfDataSourceData))
+            if (!DataMethods.gbDBExistsPQ(oClientInfo, "MainID", "tsTempGeneral", sFilter, oParamsTempGen, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
             {
                 oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Keine auszuführenden Buchungen gefunden."));
                 return false;
@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             FastString oItemList = new FastString();
             string sFilter = "UserInitials=@UserName AND ID2=-1 AND TempType=" + "AdjustmentBookingCreate".gs2Sql();
             FastRecordset oTempRecs = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "MainID", "tsTempGeneral", sFilter, oParamsTempGen
-                , "", "MainID", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                , "", "MainID", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oTempRecs.EOF)
             {
                 if (bFirstDone)
@@ -129,7 +129,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             oParamsTempGen.AddParamInt("MainID", DataTypeFunctions.glCInt(sItemID));
             string sFilter = "UserInitials=@UserName AND MainID=@MainID AND ID2=-1 AND TempType=" + "AdjustmentBookingCreate".gs2Sql();
             Recordset oTempRecs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "ID1,ID3,ID4,Value1", "tsTempGeneral", sFilter, oParamsTempGen
-                , "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                , "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             int lMainPosID;
             int lSplitID;
             int lImpersonalAccountID;
@@ -247,7 +247,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             // Das Abgrenzungskonto ermitteln
             QueryParams oParamsEntity = new QueryParams("AccountID", lImpersonalAccountID);
             int lAdjustmentAccountID = DataMethods.glGetDBValuePQ(oClientInfo, "PeriodAdjustmentAccountID", "tdImpersonalAccounts",
-                "AccountID=@AccountID", oParamsEntity, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                "AccountID=@AccountID", oParamsEntity, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lAdjustmentAccountID == 0)
             {
                 string sErrorText = Entities.gsGetEntityDesc(oClientInfo, "ImpersonalAccounts", lImpersonalAccountID,
@@ -263,12 +263,12 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             if (bCreditAccount)
             {
                 lMainAdjustmentAccountID = DataMethods.glGetDBValue(oClientInfo, "ImpersonalAccountID", "tdBookingAccounts",
-                "AccountName='PRAP' AND DivisionNr=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                "AccountName='PRAP' AND DivisionNr=" + lDivisionNr.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             else
             {
                 lMainAdjustmentAccountID = DataMethods.glGetDBValue(oClientInfo, "ImpersonalAccountID", "tdBookingAccounts",
-                "AccountName='ARAP' AND DivisionNr=" + lDivisionNr.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                "AccountName='ARAP' AND DivisionNr=" + lDivisionNr.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             if (lMainAdjustmentAccountID == 0)
             {
@@ -375,12 +375,12 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             {
                 sMainDocNumber = StringFunctions.Replace(sMainDocNumber, "$2",
                     DataMethods.gsGetDBValue(oClientInfo, "DocumentNumber", "tdBookingSessionPos", "PosID=" + lMainPosID.ToString(),
-                    "", PublicEnums.wfEnumDataSources.wfDataSourceData), true);
+                    "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData), true);
             }
             // The index is the table's current maximum record ID plus one, read but not reserved
             // here. Sub-bookings reuse it as "index.n", with n counting from 1.
             int lMainIndex = DataMethods.glGetDBValue(oClientInfo, "MaxRecordID", "tsRecordIDs", "TableName='tdAdjustmentBookingMainPos'",
-                0, PublicEnums.wfEnumDataSources.wfDataSourceData) + 1;
+                0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) + 1;
             oMainPos.oMember.set_Prop("DocumentNumber", StringFunctions.Replace(sMainDocNumber, "$1", lMainIndex, true));
             string sMainText = GeneralProperties.gsGetGeneralProperty(oClientInfo, "AdjustmentBookingTextMain", "", lDivisionNr, 0);
             if (sMainText.bIsNullOrEmpty()) sMainText = "Abgrenzung $1";

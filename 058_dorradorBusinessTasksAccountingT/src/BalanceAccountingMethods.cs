@@ -73,7 +73,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 
             // Cost accounting is added only when the ledger account requires it. It is added after
             // bRecalc so it works on the recalculated amounts.
-            if (BasicFunctions.gbAccountCostAcc(oClientInfo, lAccountID)) {
+            if (Main.BasicFunctions.gbAccountCostAcc(oClientInfo, lAccountID)) {
                 oSessionPos.bAddCostAcc(oClientInfo, lCostCenter, lCostObjective, 0);
             }
 
@@ -142,7 +142,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
             oSessionPos.bRecalc(oClientInfo);
 
             // Only the ledger account decides whether cost accounting applies, never the supplier.
-            if (BasicFunctions.gbAccountCostAcc(oClientInfo, lAccountID)) {
+            if (Main.BasicFunctions.gbAccountCostAcc(oClientInfo, lAccountID)) {
                 oSessionPos.bAddCostAcc(oClientInfo, lCostCenter, lCostObjective, 0);
             }
 

@@ -190,7 +190,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
 
             // Index 2 is the Media element (Version, DataSupplier, Media); table nodes are
             // appended there.
-            Sys.Xml.XmlNode oXMLDocNoteParent = oXMLDoc.documentElement.childNodes().get_item(2);
+            Sys.Xml.XmlNode oXMLDocNoteParent = oXMLDoc.documentElement.childNodes()[2];
 
             var oRST1 = DataMethods.grsGetDBRecordset(oClientInfo, "GDPdUExportTableID, ExportName, ExportDesc, DBTableName, DBTableIndexColumn, ExportFileName, PeriodColumn, DivisionColumn, SQLFilter",
                                                                           "tdGDPdUExportTable",
@@ -288,17 +288,17 @@ namespace dorrador.BusinessTasks.Accounting.Tools
                             // DATE, INT and DOUBLE are written unquoted; all other types are
                             // quoted.
                             if (!oNeedStringFormat[field.Index].HasValue)
-                                oNeedStringFormat[field.Index] = field.Type != DataTypeFunctions.wfEnumDataTypes.DATE_
-                                                                    && field.Type != DataTypeFunctions.wfEnumDataTypes.DATE
-                                                                    && field.Type != DataTypeFunctions.wfEnumDataTypes.INT
-                                                                    && field.Type != DataTypeFunctions.wfEnumDataTypes.DOUBLE;
+                                oNeedStringFormat[field.Index] = field.Type != DataTypeFunctions.wfEnumDataTypes.wfDataTypeDateTime
+                                                                    && field.Type != DataTypeFunctions.wfEnumDataTypes.wfDataTypeDate
+                                                                    && field.Type != DataTypeFunctions.wfEnumDataTypes.wfDataTypeInt
+                                                                    && field.Type != DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber;
 
                             if (oNeedStringFormat[field.Index].Value)
                                 oSB.Append("\"" + field.sValue.Replace("\"", "'") + "\";");
                             else
                             {
                                 string value;
-                                if (field.Type == DataTypeFunctions.wfEnumDataTypes.DOUBLE)
+                                if (field.Type == DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber)
                                     value = DataTypeFunctions.gsCStr(System.Math.Round(field.cValue, oParam.lValueDecimals));
                                 else
                                     value = field.sValue;
@@ -616,12 +616,12 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             string sNodeName;
             switch (oColParam.wfDataType)
             {
-                case DataTypeFunctions.wfEnumDataTypes.INT:
-                case DataTypeFunctions.wfEnumDataTypes.DOUBLE:
+                case DataTypeFunctions.wfEnumDataTypes.wfDataTypeInt:
+                case DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber:
                     sNodeName = "Numeric";
                     break;
-                case DataTypeFunctions.wfEnumDataTypes.DATE_:
-                case DataTypeFunctions.wfEnumDataTypes.DATE:
+                case DataTypeFunctions.wfEnumDataTypes.wfDataTypeDateTime:
+                case DataTypeFunctions.wfEnumDataTypes.wfDataTypeDate:
                     sNodeName = "Date";
                     break;
                 default:
@@ -634,7 +634,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
 
             // Accuracy is added to the Numeric node only for DOUBLE columns and only for a
             // non-zero decimal count.
-            if (lValueDecimals != 0 && oColParam.wfDataType == DataTypeFunctions.wfEnumDataTypes.DOUBLE)
+            if (lValueDecimals != 0 && oColParam.wfDataType == DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber)
             {
                 var oNewNode2 = oXmlDoc.createElement("Accuracy");
                 oNewNode2.text = lValueDecimals.ToString();

@@ -159,7 +159,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 			oPos.oMember.set_Prop("DivisionNr", lDivisionNr);
 			// Right(50) keeps the suffix; if the number is too long, the leading characters are
 			// cut so the ".n" index survives.
-			oPos.oMember.set_Prop("DocumentNumber", (oPPos.oMember.get_sProp("DocumentNumber","") + "." + lPosIndex.ToString()).Right(50));
+			oPos.oMember.set_Prop("DocumentNumber", StringFunctions.Right(oPPos.oMember.get_sProp("DocumentNumber","") + "." + lPosIndex.ToString(), 50));
 			oPos.oMember.set_Prop("DocumentDate", oParams.dtBookingDate);
 			oPos.oMember.set_Prop("BookingDate", oParams.dtBookingDate);
 			oPos.oMember.set_Prop("BookingPeriod", oParams.lBookingPeriod);
@@ -175,7 +175,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 			oPos.oMember.set_Prop("BookingAmount", oPPos.oMember.get_cProp("BookingAmount",0));
 			// The booking text gets the month and year appended, e.g. period 2024003 yields "...
 			// 03 2024"; Left(90) leaves room for that suffix.
-			oPos.oMember.set_Prop("BookingText", oPPos.oMember.get_sProp("BookingText","").Left(90) + " " + (oParams.lBookingPeriod % 1000).Format("00") + " " + (oParams.lBookingPeriod / 1000).ToString());
+			oPos.oMember.set_Prop("BookingText", oPPos.oMember.get_sProp("BookingText","").Left(90) + " " + (oParams.lBookingPeriod % 1000).ToString("00") + " " + (oParams.lBookingPeriod / 1000).ToString());
 			oPos.oMember.set_Prop("BookingMemo", oPPos.oMember.get_sProp("BookingMemo",""));
 			// Tax fields are copied only when the template has a tax key; otherwise the session
 			// and template defaults remain.
@@ -194,7 +194,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 				//Create new item
 				SessionPosOpenItem oItem = new SessionPosOpenItem();
 				oItem.bInitCreation(oClientInfo, oPos);
-				oItem.oMember.set_Prop("OpenItemNumber", (oPPos.oMember.get_sProp("OpenItemNumber", "") + "." + lPosIndex.ToString()).Right(50));
+				oItem.oMember.set_Prop("OpenItemNumber", StringFunctions.Right(oPPos.oMember.get_sProp("OpenItemNumber", "") + "." + lPosIndex.ToString(), 50));
 				if (oPPos.oMember.get_lProp("PaymentCondition", 0) != 0)
 					oItem.bSetPaymentCondition(oClientInfo, oPPos.oMember.get_lProp("PaymentCondition", 0));
 				oPos.oOpenItems.bAdd(oItem, -1);

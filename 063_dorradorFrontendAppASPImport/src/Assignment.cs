@@ -5,6 +5,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.FrontendSystem.AspTools;
 
 namespace dorrador.FrontendApp.ASPImport
@@ -301,22 +302,22 @@ namespace dorrador.FrontendApp.ASPImport
                             int nAttrI = xmlChild.attributes().length - 1;
                             for (int i = 0; i <= nAttrI; i++)
                             {
-                                switch (xmlChild.attributes().get_item(i).nodeName)
+                                switch (xmlChild.attributes()[i].nodeName)
                                 {
                                     case "wfName":
-                                        sItemsAttr = xmlChild.attributes().get_item(i).nodeValue;
+                                        sItemsAttr = xmlChild.attributes()[i].nodeValue;
                                         break;
                                     case "wfDefault":
-                                        sDefault = xmlChild.attributes().get_item(i).nodeValue;
+                                        sDefault = xmlChild.attributes()[i].nodeValue;
                                         break;
                                     case "wfFields":
-                                        sItems = xmlChild.attributes().get_item(i).nodeValue;
+                                        sItems = xmlChild.attributes()[i].nodeValue;
                                         break;
                                     case "wfDesc":
-                                        sItemsDesc = xmlChild.attributes().get_item(i).nodeValue;
+                                        sItemsDesc = xmlChild.attributes()[i].nodeValue;
                                         break;
                                     case "wfEntity":
-                                        sEntityName = xmlChild.attributes().get_item(i).nodeValue;
+                                        sEntityName = xmlChild.attributes()[i].nodeValue;
                                         break;
                                 }
                             }
@@ -363,14 +364,14 @@ namespace dorrador.FrontendApp.ASPImport
                             int nAttrTextI = xmlChild.attributes().length - 1;
                             for (int i = 0; i <= nAttrTextI; i++)
                             {
-                                if (xmlChild.attributes().get_item(i).nodeName == "wfDefault")
+                                if (xmlChild.attributes()[i].nodeName == "wfDefault")
                                 {
-                                    sItemsDesc = xmlChild.attributes().get_item(i).nodeValue;
+                                    sItemsDesc = xmlChild.attributes()[i].nodeValue;
                                     break;
                                 }
-                                if (xmlChild.attributes().get_item(i).nodeName == "wfEntity")
+                                if (xmlChild.attributes()[i].nodeName == "wfEntity")
                                 {
-                                    sEntityName = xmlChild.attributes().get_item(i).nodeValue;
+                                    sEntityName = xmlChild.attributes()[i].nodeValue;
                                     break;
                                 }
                             }

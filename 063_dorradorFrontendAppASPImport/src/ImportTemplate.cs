@@ -3,6 +3,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.FrontendApp.ASPImport
 {
@@ -20,7 +21,7 @@ namespace dorrador.FrontendApp.ASPImport
             {
                 // Each name is prefixed with ";", so the result starts with a separator. For
                 // example, templates A and B give ";A;B", and no templates give "".
-                sRet = sRet + ";"+ rs.Fields["TemplateName"].sValue;
+                sRet = sRet + ";"+ rs.get_Fields("TemplateName").sValue;
                 rs.MoveNext();
             }
             rs.Close();
@@ -310,7 +311,7 @@ namespace dorrador.FrontendApp.ASPImport
             // The base folder is built from the document path, an encrypted form of the current
             // config database name, and "BaseImportTemplates", so each config database keeps its
             // uploads in its own folder.
-            string sBaseFolder = System.IO.Path.GetFullPath(System.IO.Path.Combine(oClientInfo.sDocPath, StringFunctions.gsEncryptString(oClientInfo.oClientProperties.get_sCurrentDatabase(PublicEnums.enumClientVersion.CONFIG)), "BaseImportTemplates"));
+            string sBaseFolder = System.IO.Path.GetFullPath(System.IO.Path.Combine(oClientInfo.sDocPath, StringFunctions.gsEncryptString(oClientInfo.oClientProperties.get_sCurrentDatabase(false)), "BaseImportTemplates"));
             // GetFullPath resolves any ".." or absolute part in sFile before the prefix check
             // below, so that check compares the real target path.
             string sPath = System.IO.Path.GetFullPath(System.IO.Path.Combine(sBaseFolder, sFile));

@@ -546,12 +546,12 @@ namespace dorrador.FrontendApp.ASPImport
 						{
 							if (lsReplaceTypes.bIsNotNullOrEmpty())
 								lsReplaceTypes = lsReplaceTypes + ";";
-							lsReplaceTypes = lsReplaceTypes + Convert.ToString(loColTypes.get_Item(lsReplace));
+							lsReplaceTypes = lsReplaceTypes + Convert.ToString(loColTypes[lsReplace]);
 							if (loNode != null)
 								lsFieldAddInfo = lsFieldAddInfo + loNode.text;
 							lsFieldAddInfo = lsFieldAddInfo + ";";
 						}
-						asType = StringFunctions.Split(Convert.ToString(loColTypes.get_Item(lsReplace)), ":");
+						asType = StringFunctions.Split(Convert.ToString(loColTypes[lsReplace]), ":");
 						DataTypeFunctions.wfEnumDataTypes leType = (DataTypeFunctions.wfEnumDataTypes)DataTypeFunctions.glCInt(asType[0]);
 						if (leType == DataTypeFunctions.wfEnumDataTypes.wfEString)
 							lsReplSource = lsReplSource.gs2Sql();
@@ -654,12 +654,12 @@ namespace dorrador.FrontendApp.ASPImport
 							{
 								if (lsReplaceTypes.bIsNotNullOrEmpty())
 									lsReplaceTypes = lsReplaceTypes + ";";
-								lsReplaceTypes = lsReplaceTypes + Convert.ToString(loColTypes.get_Item(lsReplace));
+								lsReplaceTypes = lsReplaceTypes + Convert.ToString(loColTypes[lsReplace]);
 								if (loNode != null)
 									lsFieldAddInfo = lsFieldAddInfo + loNode.text;
 								lsFieldAddInfo = lsFieldAddInfo + ";";
 							}
-							asType = StringFunctions.Split(Convert.ToString(loColTypes.get_Item(lsReplace)), ":");
+							asType = StringFunctions.Split(Convert.ToString(loColTypes[lsReplace]), ":");
 							DataTypeFunctions.wfEnumDataTypes leType = (DataTypeFunctions.wfEnumDataTypes)DataTypeFunctions.glCInt(asType[0]);
 							if (leType == DataTypeFunctions.wfEnumDataTypes.wfEString)
 								lsReplSource = lsReplSource.gs2Sql();
@@ -731,7 +731,7 @@ namespace dorrador.FrontendApp.ASPImport
 						lsAttrSqlFields = lsAttrSqlFields + ",";
 						lsAttrSqlValues = lsAttrSqlValues + ",";
 						lsAttrSqlFields = lsAttrSqlFields + lsAttrReplace;
-						asType = StringFunctions.Split(Convert.ToString(loColTypes.get_Item("tdAttributeValues." + asAttrName[1])), ":");
+						asType = StringFunctions.Split(Convert.ToString(loColTypes["tdAttributeValues." + asAttrName[1]]), ":");
 						if ((DataTypeFunctions.wfEnumDataTypes)DataTypeFunctions.glCInt(asType[0]) == DataTypeFunctions.wfEnumDataTypes.wfEString)
 							lsAttrSource = DataTools.gsStr2Sql(lsAttrSource);
 						lsAttrSqlValues = lsAttrSqlValues + lsAttrSource;
@@ -1244,7 +1244,7 @@ namespace dorrador.FrontendApp.ASPImport
 								}
 								else
 								{
-									asType = StringFunctions.Split(Convert.ToString(loColTypes.get_Item(asAttrFields[llIndex])), ":");
+									asType = StringFunctions.Split(Convert.ToString(loColTypes[asAttrFields[llIndex]]), ":");
 									string lsAttrValue = msCreateAttribute(oClientInfo, asAttrFields[llIndex], DataTypeFunctions.gsCStr(asFieldContent[llColumn]), DataTypeFunctions.glCInt(asType[1]));
 									lsAttrValuesRow = StringFunctions.ReplaceFirst(lsAttrValuesRow, asAttrReplace[llIndex], lsAttrValue, true);
 									lsAttrUpdateRow = StringFunctions.ReplaceFirst(lsAttrUpdateRow, asAttrReplace[llIndex], lsAttrValue, true);

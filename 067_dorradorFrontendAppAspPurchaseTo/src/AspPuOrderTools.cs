@@ -44,7 +44,7 @@ namespace dorrador.FrontendApp.AspPurchaseTools
             int lPosNr;
             BT.Purchase.Orders.PurchaseOrderPos oCurrentPos = null;
             Sys.Xml.XmlNodeList oXmlNodeList = oXml.documentElement.childNodes();
-            var elementEnum = oXmlNodeList.GetEnumerator();
+            var elementEnum = ((System.Collections.IEnumerable)oXmlNodeList).GetEnumerator();
             while (elementEnum.MoveNext())
             {
                 var oChildNode = (Sys.Xml.XmlNode)elementEnum.Current;

@@ -8,6 +8,7 @@ using dorrador.BusinessTasks.Base.ProductUnits;
 using dorrador.BusinessTasks.Stock.StockVariants;
 using dorrador.BusinessTasks.PPS.PPSOrders;
 using dorrador.BusinessTasks.Purchase.Orders;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.BusinessTasks.Base.General;
 
 namespace dorrador.FrontendApp.AspPurchaseTools
@@ -627,7 +628,8 @@ namespace dorrador.FrontendApp.AspPurchaseTools
 						// into the description. Otherwise it is prefixed below only when the
 						// charge is the sole dimension.
 						string sChargeText = msGetChargeText(oClientInfo, lVariantID, sLang, false);
-						sItem = StockVariant.gsGetVariantDesc(oClientInfo, lVariantID, lProdId, sLang, true, true, sChargeText);
+						sItem = StockVariant.gsGetVariantDesc(oClientInfo, lVariantID, lProdId, sLang, true, true);
+						if (sChargeText.bIsNotNullOrEmpty()) sItem = sItem.bIsNullOrEmpty() ? sChargeText : sChargeText + " / " + sItem;
 						bChargeText = true;
 					}
 					else if (bVariantDescSingleTranslate)

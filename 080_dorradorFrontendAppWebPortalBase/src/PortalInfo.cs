@@ -20,6 +20,8 @@ namespace dorrador.FrontendApp.WebPortal.Base
         public string sLabelTag = "label";
         public string sDocType = "";
         public string sRedirectLink = "";
+        /// <summary>A page the visitor is sent to after a posted form's commands (0: stay).</summary>
+        public int lTargetPage;
         public int lLogID;
         public int lRobotKey;
         public bool bSSL;

@@ -8,7 +8,7 @@ namespace dorrador.FrontendApp.WebPortal.Base
     /// A portal page (row of tdWPPages): makes its elements by the assembly and class of their
     /// type (tdWPElementTypes) and draws them in the order of ElementIndex, children inside their
     /// parents. Served by the web start as Portal.aspx?ClientID=..&amp;PortalID=..&amp;PageID=..;
-    /// a posted form first runs every element's command.
+    /// a posted form first runs the command of the element that posted it.
     /// </summary>
     public class WPPage : System.Web.UI.Page
     {
@@ -83,17 +83,17 @@ namespace dorrador.FrontendApp.WebPortal.Base
             return la.ToArray();
         }
 
-        /// <summary>Runs the command of every element of the page (a posted form), children included.</summary>
-        public bool bExecuteCommands(int lParentElement = 0)
+        /// <summary>
+        /// Runs the command of the element that posted the form (its ID in the field
+        /// txtWebPortalCmd) when it belongs to this page.
+        /// </summary>
+        public bool bExecuteCommand(int lElementID)
         {
-            bool bOK = true;
-            foreach (int lElementID in mlaGetElements(lParentElement))
-            {
-                WPElement oElement = goCreateElement(lElementID);
-                if (oElement != null && !oElement.bExecuteCmd()) bOK = false;
-                if (!bExecuteCommands(lElementID)) bOK = false;
-            }
-            return bOK;
+            var oParams = mParams(lCurrentPageID, oPortalInfo.lPortalID);
+            oParams.AddParamInt("ElementID", lElementID);
+            if (!DataMethods.gbDBExistsPQ(oPortalInfo.oClientInfo, "ElementID", "tdWPElements", "ElementID=@ElementID AND PageID=@PageID", oParams)) return false;
+            WPElement oElement = goCreateElement(lElementID);
+            return oElement != null && oElement.bExecuteCmd();
         }
 
         /// <summary>The whole page: its elements, then the scripts they asked for in the head and at the body's end.</summary>
@@ -146,7 +146,8 @@ namespace dorrador.FrontendApp.WebPortal.Base
             }
             if (Request.HttpMethod == "POST")
             {
-                bExecuteCommands();
+                bExecuteCommand(DataTypeFunctions.glCInt(Request.Form["txtWebPortalCmd"]));
+                if (oInfo.lTargetPage != 0 && string.IsNullOrEmpty(oInfo.sRedirectLink)) oInfo.sRedirectLink = Links.gsGetPageLink(oInfo, oInfo.lTargetPage);
                 if (!string.IsNullOrEmpty(oInfo.sRedirectLink))
                 {
                     Response.Redirect(oInfo.sRedirectLink, false);

@@ -7,6 +7,7 @@ using static dorrador.FrontendApp.WebPortal.Base.Toolfunctions;
 using dorrador.FrontendApp.WebPortal.Shop;
 using static dorrador.Sys.Data.DataMethods;
 using dorrador.Sys.Main;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.FrontendApp.WebPortal.Elements.Shop
 {

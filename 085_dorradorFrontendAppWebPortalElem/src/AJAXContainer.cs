@@ -155,7 +155,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.Sys
             {
                 // AddKeys is a ';' list. Two tokens resolve to customer values, and every other
                 // entry is read as a web portal parameter name.
-                String[] _saKeys = oProps.get_sProp("AddKeys", "").Split(";");
+                String[] _saKeys = oProps.get_sProp("AddKeys", "").Split(';');
                 foreach (String _sAddKey in _saKeys)
                 {
                     if (_sAddKey == "$CustomerPriceList$")
@@ -186,7 +186,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.Sys
             // gives 11:30, so an entry from 11:20 is stale.
             DateTime _dtExpire = DateTime.Now.AddMinutes(-_lCacheTime);
             // DateTime.MinValue comes back when no row matches this element and key.
-            DateTime _dtEntryDate = _oClientInfo.gdtGetDBValuePQ("EntryDate", "tsTempWPCache", _sFilter, _oParams, DateTime.MinValue);
+            DateTime _dtEntryDate = DataMethods.gdtGetDBValuePQ(_oClientInfo, "EntryDate", "tsTempWPCache", _sFilter, _oParams, DateTime.MinValue);
             if (DataTypeFunctions.gbDate(_dtEntryDate))
             {
                 // Vorhandenen Eintrag gefunden
@@ -195,7 +195,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.Sys
                 {
                     // This removes every expired row of this element under all keys, not just the
                     // current one. Execution then falls through and renders fresh content.
-                    _oClientInfo.glDBDelete("tsTempWPCache", "ElementID=" + this.lElementID.ToString() + " AND EntryDate<" + _dtExpire.gs2Sql(true));
+                    DataMethods2.glDBDelete(_oClientInfo, "tsTempWPCache", "ElementID=" + this.lElementID.ToString() + " AND EntryDate<" + _dtExpire.gs2Sql(true));
                     _dtEntryDate = DataTypeFunctions.dtNull;
                 }
                 // noch nicht abgelaufen, Inhalt aus der Datenbank ausgeben
@@ -203,7 +203,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.Sys
                 {
                     // The column order CacheHTML, HeaderScripts, BodyEndScripts matches the
                     // indexes 0, 1 and 2 used below.
-                    FastRecordset _frsCacheHTML = _oClientInfo.gfrsGetFastRecordsetPQ("CacheHTML,HeaderScripts,BodyEndScripts", "tsTempWPCache", _sFilter, _oParams, "", "");
+                    FastRecordset _frsCacheHTML = DataMethods.gfrsGetFastRecordsetPQ(_oClientInfo, "CacheHTML,HeaderScripts,BodyEndScripts", "tsTempWPCache", _sFilter, _oParams, "", "");
                     if (!_frsCacheHTML.EOF)
                     {
                         osHTML.bAppend(_frsCacheHTML[0].sValue);
@@ -291,14 +291,14 @@ namespace dorrador.FrontendApp.WebPortal.Elements.Sys
             // to whatever row matches ElementID and CacheKey.
             try
             {
-                _oClientInfo.glDBExecute(_sSQL);
+                DataMethods2.glDBExecute(_oClientInfo, _sSQL);
             }
             catch
             {
             }
             // The HTML is written in a separate step from the insert, through the parameterised
             // memo update.
-            _oClientInfo.gbUpdateMemoPQ("tsTempWPCache", "CacheHTML", _sHTML, _sFilter, _oParams);
+            DataMethods2.gbUpdateMemoPQ(_oClientInfo, "tsTempWPCache", "CacheHTML", _sHTML, _sFilter, _oParams);
             osHTML.bAppend(_sHTML);
             return true;
         }
@@ -352,7 +352,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.Sys
                     // position is its column index in frsCustomer. The list always holds seven
                     // fixed fields here, so Aggregate never runs on an empty sequence.
                     String _sFields = moCustomerFields.Aggregate(((String x, String y) => x + ", " + y));
-                    frsCustomer = this.moPortalInfo.oClientInfo.gfrsGetFastRecordsetCachePQ(_sFields, "tdCustomers", "CustomerID=@CustomerID", _oParams, "", "");
+                    frsCustomer = DataMethods.gfrsGetFastRecordsetCachePQ(this.moPortalInfo.oClientInfo, _sFields, "tdCustomers", "CustomerID=@CustomerID", _oParams, "", "");
                     if (frsCustomer.EOF) return String.Empty;
                 }
                 // The optional fields are stored as SQL subquery text, not names, so IndexOf finds

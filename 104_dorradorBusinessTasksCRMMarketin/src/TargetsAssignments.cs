@@ -3,6 +3,7 @@ using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Main;
+using dorrador.Sys.Filter;
 using System;
 
 

@@ -1,6 +1,7 @@
 using System;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.BusinessTasks.Resources;
 
 namespace dorrador.BusinessTasks.HRMEmployeeAbsences {

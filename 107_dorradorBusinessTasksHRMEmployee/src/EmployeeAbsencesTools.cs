@@ -1,5 +1,6 @@
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using System;
 using System.Collections.Generic;

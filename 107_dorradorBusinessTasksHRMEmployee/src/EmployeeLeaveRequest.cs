@@ -1,5 +1,5 @@
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
@@ -317,15 +317,15 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
 
             int lSubstractFromTotal = EmployeeAbsencesTools.glSubstractFromTotal(oClientInfo, oReq.AbsenteeismTypeID);
 
-            if (oClientInfo.oDataConn.glDBUpdatePQ("tdEmployeeLeaveRequests", sSet, sWhere, oParam) > 0)
+            if (DataMethods2.glDBUpdatePQ(oClientInfo, "tdEmployeeLeaveRequests", sSet, sWhere, oParam) > 0)
             {
                 oParam = new QueryParams("EmployeeLeaveRequestsID", lEmployeeLeaveRequestsID);
 
                 if (oParams.MemoText != oReq.MemoText)
-                    oClientInfo.oDataConn.gbUpdateMemoPQ("tdEmployeeLeaveRequests", "MemoText", oParams.MemoText, sWhere, oParam);
+                    DataMethods2.gbUpdateMemoPQ(oClientInfo, "tdEmployeeLeaveRequests", "MemoText", oParams.MemoText, sWhere, oParam);
 
                 if (oParams.DeviationReason != oReq.DeviationReason)
-                    oClientInfo.oDataConn.gbUpdateMemoPQ("tdEmployeeLeaveRequests", "DeviationReason", oParams.DeviationReason, sWhere, oParam);
+                    DataMethods2.gbUpdateMemoPQ(oClientInfo, "tdEmployeeLeaveRequests", "DeviationReason", oParams.DeviationReason, sWhere, oParam);
 
                 if(currAbsenceDayCount != newAbsenceDayCount)
                 {
@@ -367,10 +367,10 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                         return false;
                     }
                     //status auf pending setzen
-                    oClientInfo.oDataConn.glDBUpdatePQ("tdEmployeeLeaveRequests", "EmployeeLeaveRequestStatusID=1", sWhere, oParam);
+                    DataMethods2.glDBUpdatePQ(oClientInfo, "tdEmployeeLeaveRequests", "EmployeeLeaveRequestStatusID=1", sWhere, oParam);
                     int lApprovalTaskId = EmployeeAbsencesTools.glCreateAbsenceApprovalTask(oClientInfo, oReq.ApprovalEmployeeID, lEmployeeLeaveRequestsID);
                     if (lApprovalTaskId > 0)
-                        oClientInfo.oDataConn.glDBUpdatePQ("tdEmployeeLeaveRequests", "AbsenceRequestTaskID=" + lApprovalTaskId.ToString(), sWhere, oParam);
+                        DataMethods2.glDBUpdatePQ(oClientInfo, "tdEmployeeLeaveRequests", "AbsenceRequestTaskID=" + lApprovalTaskId.ToString(), sWhere, oParam);
                     else
                     {
                         sError = Dictionary.gsTranslate(oClientInfo, "Anlegen einer Aufgabe ist fehlgeschlagen");
@@ -422,7 +422,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                                 sError = Dictionary.gsTranslate(oClientInfo, "Terminanlage fehlgeschlagen.");
                                 return false;
                             }
-                            oClientInfo.oDataConn.glDBUpdatePQ("tdEmployeeLeaveRequests", "PlannedAbsenceTaskID=" + lAbsenceTaskID.ToString(), sWhere, oParam);
+                            DataMethods2.glDBUpdatePQ(oClientInfo, "tdEmployeeLeaveRequests", "PlannedAbsenceTaskID=" + lAbsenceTaskID.ToString(), sWhere, oParam);
                         }
                         //globale einstellung zur terminanlage in einem speziellen kalender
 
@@ -434,7 +434,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                                 sError = Dictionary.gsTranslate(oClientInfo, "Terminanlage für zusätzlichen Kalender fehlgeschlagen.");
                                 return false;
                             }
-                            oClientInfo.oDataConn.glDBUpdatePQ("tdEmployeeLeaveRequests", "AddApptTaskID=" + lAddTaskID.ToString(), sWhere, oParam);
+                            DataMethods2.glDBUpdatePQ(oClientInfo, "tdEmployeeLeaveRequests", "AddApptTaskID=" + lAddTaskID.ToString(), sWhere, oParam);
                         }
                     }
 
@@ -456,7 +456,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                             int lNotifactionTaskID = oClientInfo.glGetDBValuePQ("ReplacementNotificationTaskID", "tdEmployeeLeaveRequests", sWhere, oParam, 0, wfEnumDataSources.wfDataSourceData);
 
                             if (lNotifactionTaskID > 0)
-                                oClientInfo.oDataConn.glDBUpdatePQ("tsTasks", "TaskDone=-1", "TaskID=@TaskID", new QueryParams("TaskID", lNotifactionTaskID));
+                                DataMethods2.glDBUpdatePQ(oClientInfo, "tsTasks", "TaskDone=-1", "TaskID=@TaskID", new QueryParams("TaskID", lNotifactionTaskID));
                         }
                     }
                     else if (lRequestStatus == (int)EmployeeLeaveRequestStatusesEnum.Decissioned)
@@ -534,9 +534,9 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                         oParam.AddParamDateTime("AllocFrom", oReq.AbsenceStartDate);
                         oParam.AddParamDateTime("AllocTo", oReq.AbsenceEndDate);
 
-                        if (oClientInfo.oDataConn.gbDBExistsPQ("1", "tdResourceAbsences", "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", oParam))
+                        if (DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdResourceAbsences", "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", oParam))
                         {
-                            oClientInfo.oDataConn.glDBUpdatePQ("tdResourceAbsences", "AllocFrom=@AllocFrom, AllocTo=@AllocTo", "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", oParam);
+                            DataMethods2.glDBUpdatePQ(oClientInfo, "tdResourceAbsences", "AllocFrom=@AllocFrom, AllocTo=@AllocTo", "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", oParam);
                         }
                         else
                         {
@@ -549,7 +549,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                             //CalenderID = 0 ist default
                             //ResourceType ist default
 
-                            oClientInfo.oDataConn.glDBExecutePQ("INSERT tdResourceAbsences (AbsenceID,ResourceID,AllocFrom,AllocTo,AbsenceDesc,AbsenceTypeID,EmployeeLeaveRequestsID,CalendarID) VALUES (@AbsenceID,@ResourceID,@AllocFrom,@AllocTo,@AbsenceDesc,@AbsenceTypeID,@EmployeeLeaveRequestsID,0)", oParam);
+                            DataMethods2.glDBExecutePQ(oClientInfo, "INSERT tdResourceAbsences (AbsenceID,ResourceID,AllocFrom,AllocTo,AbsenceDesc,AbsenceTypeID,EmployeeLeaveRequestsID,CalendarID) VALUES (@AbsenceID,@ResourceID,@AllocFrom,@AllocTo,@AbsenceDesc,@AbsenceTypeID,@EmployeeLeaveRequestsID,0)", oParam);
                         }
                     }
                     else if (lRequestStatus == (int)EmployeeLeaveRequestStatusesEnum.Declined || lRequestStatus == (int)EmployeeLeaveRequestStatusesEnum.Canceled)
@@ -559,8 +559,8 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                         if (lAbsenceID > 0)
                         {
                             oParam.AddParamInt("AbsenceID", lAbsenceID);
-                            oClientInfo.oDataConn.glDBDeletePQ("tdResourceAllocation", "AbsenceID=@AbsenceID", oParam);
-                            oClientInfo.oDataConn.glDBDeletePQ("tdResourceAbsences", "AbsenceID=@AbsenceID", oParam);
+                            DataMethods2.glDBDeletePQ(oClientInfo, "tdResourceAllocation", "AbsenceID=@AbsenceID", oParam);
+                            DataMethods2.glDBDeletePQ(oClientInfo, "tdResourceAbsences", "AbsenceID=@AbsenceID", oParam);
 
                         }
                     }
@@ -783,11 +783,11 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             sbSQL.Append("EmployeeLeaveRequestsID,EmployeeID,AbsenteeismTypeID,AbsenceStartDate,AbsenceEndDate,AbsenceDayCount,EmployeeLeaveRequestStatusID,PreEmployeeLeaveRequestStatusID,AbsenceReplacementEmployeeID,CreateAppointmentForAbsence,MemoText,ApprovalEmployeeID,CreationDate,CreationUser");
             sbSQL.Append(") VALUES (@EmployeeLeaveRequestsID,@EmployeeID,@AbsenteeismTypeID,@AbsenceStartDate,@AbsenceEndDate,@AbsenceDayCount,@EmployeeLeaveRequestStatusID,0,@AbsenceReplacementEmployeeID,@CreateAppointmentForAbsence,@MemoText,@ApprovalEmployeeID,@CreationDate,@CreationUser)");
 
-            if (oClientInfo.oDataConn.glDBExecutePQ(sbSQL.ToString(), oParam) > 0)
+            if (DataMethods2.glDBExecutePQ(oClientInfo, sbSQL.ToString(), oParam) > 0)
             {
                 //memofeld schreiben
                 if (!string.IsNullOrEmpty(DeviationReason))
-                    oClientInfo.oDataConn.gbUpdateMemo("tdEmployeeLeaveRequests", "DeviationReason", DeviationReason, "EmployeeLeaveRequestsID=" + EmployeeLeaveRequestsID.ToString());
+                    DataMethods2.gbUpdateMemo(oClientInfo, "tdEmployeeLeaveRequests", "DeviationReason", DeviationReason, "EmployeeLeaveRequestsID=" + EmployeeLeaveRequestsID.ToString());
 
                 //Abwesenheitsantrag loggen
                 EmployeeLeaveRequest oLog = new EmployeeLeaveRequest(oClientInfo, DateTime.Now, oClientInfo.oClientProperties.sCurrentUser, EmployeeLeaveRequestsID);
@@ -830,7 +830,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                         lTaskRes = EmployeeAbsencesTools.glCreateAbsenceApprovalTask(oClientInfo, ApprovalEmployeeID, EmployeeLeaveRequestsID);
 
                     if (lTaskRes > 0)
-                        oClientInfo.oDataConn.glDBUpdatePQ("tdEmployeeLeaveRequests", "AbsenceRequestTaskID=" + lTaskRes.ToString(), "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", EmployeeLeaveRequestsID));
+                        DataMethods2.glDBUpdatePQ(oClientInfo, "tdEmployeeLeaveRequests", "AbsenceRequestTaskID=" + lTaskRes.ToString(), "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", EmployeeLeaveRequestsID));
                     else
                     {
                         if (lTaskRes == -1 && EmployeeLeaveRequestStatusID == (int)EmployeeLeaveRequestStatusesEnum.ChangeApprovalRequested)
@@ -849,7 +849,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                             sError = Dictionary.gsTranslate(oClientInfo, "Terminanlage fehlgeschlagen.");
                             return false;
                         }
-                        oClientInfo.oDataConn.glDBUpdatePQ("tdEmployeeLeaveRequests", "PlannedAbsenceTaskID=" + lAbsenceTaskID.ToString(), "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", EmployeeLeaveRequestsID));
+                        DataMethods2.glDBUpdatePQ(oClientInfo, "tdEmployeeLeaveRequests", "PlannedAbsenceTaskID=" + lAbsenceTaskID.ToString(), "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", EmployeeLeaveRequestsID));
                     }
 
                     //prüfen ob im Settings in einen zusätzlichen Kalender eingetragen werden soll.
@@ -862,7 +862,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                             sError = Dictionary.gsTranslate(oClientInfo, "Terminanlage für zusätzlichen Kalender fehlgeschlagen.");
                             return false;
                         }
-                        oClientInfo.oDataConn.glDBUpdatePQ("tdEmployeeLeaveRequests", "AddApptTaskID=" + lAbsenceTaskID.ToString(), "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", EmployeeLeaveRequestsID));
+                        DataMethods2.glDBUpdatePQ(oClientInfo, "tdEmployeeLeaveRequests", "AddApptTaskID=" + lAbsenceTaskID.ToString(), "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", EmployeeLeaveRequestsID));
                     }
 
                     //Aufgabe an ersatzmitarbeiter wenn vorhanden
@@ -938,13 +938,13 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             sbW2.Append(" OR (r.AbsenceEndDate BETWEEN @StartDate AND @EndDate)");
             sbW2.Append(" OR (r.AbsenceStartDate < @StartDate AND r.AbsenceEndDate > @EndDate))");
 
-            bool bRes = oClientInfo.oDataConn.gbDBExistsPQ("1", query, sbW.ToString() + sbW2.ToString(), oQueryParams);
+            bool bRes = DataMethods.gbDBExistsPQ(oClientInfo, "1", query, sbW.ToString() + sbW2.ToString(), oQueryParams);
 
             //Abwesenheiten, die den gesamten Zeitraum umschließen, gelten nicht als Konflikt
             if (bRes)
             {
                 oQueryParams.AddParamInt("SubstractFromTotal", (int)ExecuteVacationDaysEnum.Plus);
-                if (oClientInfo.oDataConn.gbDBExistsPQ("1", query, sbW.ToString() + " AND (r.AbsenceStartDate<=@StartDate AND r.AbsenceEndDate>=@EndDate)", oQueryParams))
+                if (DataMethods.gbDBExistsPQ(oClientInfo, "1", query, sbW.ToString() + " AND (r.AbsenceStartDate<=@StartDate AND r.AbsenceEndDate>=@EndDate)", oQueryParams))
                     bRes = false;
             }
 
@@ -1062,7 +1062,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                 int lTaskID = oTask.glSave(oClientInfo, false, false);
                 if (lTaskID > 0)
                 {
-                    oClientInfo.oDataConn.glDBUpdatePQ("tdEmployeeLeaveRequests", "ReplacementNotificationTaskID=" + lTaskID.ToString(), "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", EmployeeLeaveRequestsID));
+                    DataMethods2.glDBUpdatePQ(oClientInfo, "tdEmployeeLeaveRequests", "ReplacementNotificationTaskID=" + lTaskID.ToString(), "EmployeeLeaveRequestsID=@EmployeeLeaveRequestsID", new QueryParams("EmployeeLeaveRequestsID", EmployeeLeaveRequestsID));
                     return true;
                 }
                 return false;

@@ -46,7 +46,9 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 			wfStyleOptional = 512,
 			wfStyleNoNumberFormat = 1024,
 			wfStyleDateTimeShort = 2048,
-			wfStyleHTMLExport = 4096
+			wfStyleHTMLExport = 4096,
+			// The names the report classes use for these styles.
+			IsHidden = wfStyleHidden, HideColumn = wfStyleHidden, eHiddenColumn = wfStyleHidden, ciHiddenCell = wfStyleHidden, wcStyleInvisible = wfStyleHidden, stlHide = wfStyleHidden, rptIsInvisble = wfStyleHidden, invisible = wfStyleHidden, Invisible = wfStyleHidden, wfcRptHeaderHidden = wfStyleHidden, wfStyleHide = wfStyleHidden, lHide = wfStyleHidden, cfmStHidden = wfStyleHidden, Hide = wfStyleHidden, wfcRptStyleSelectColumn = wfStyleOptional, ciOptionalCell = wfStyleOptional, unformatted = wfStyleNoNumberFormat
 		}
 
 		/// <summary>

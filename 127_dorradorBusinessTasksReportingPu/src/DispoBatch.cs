@@ -242,17 +242,17 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
                       "txtProductTo:PP.ProductID<='$1'";
 			// Each entry maps a parameter name to a condition, and $1 is replaced by the
 			// parameter's value. Parameters that are absent add nothing to the clause.
-			sClause = gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sClauseData, sParams));
+			sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sClauseData, sParams));
 			//Checkbuttons und Comboselect
 			sClauseData = "txtDispositionBatch:PPB.BatchID='$1';" +
 						   "txtUser:PPB.UserName='$1'";
-			sClause = gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sClauseData, sParams));
+			sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sClauseData, sParams));
 			//bereits bearbeitete stapel laut config weglassen
 			if (XmlFunctions.gsGetXMLText(sParams, "chkNonProcessed", "").bIsNotNullOrEmpty())
 			{
 				// Batches marked completed store -1, so only those are excluded when
 				// chkNonProcessed is set.
-				sClause = gsClauseAnd(sClause, "PPB.Completed<>-1");
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "PPB.Completed<>-1");
 			}
 
 			//Produktgruppe des Artikels muss angegeben werden, ganzen Zweig anpruefen
@@ -283,7 +283,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
 						sTmpClause = "P.ProductGroup=" + sProdGroup.gs2Sql();
 					}
 				}
-				sClause = gsClauseAnd(sClause, sTmpClause);
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, sTmpClause);
 			}
 			return sClause;
 		}

@@ -227,7 +227,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             if (sEntityPerClause.bIsNotNullOrEmpty())
             {
                 // The permission clause names tdProducts, but the table is aliased p here.
-                sEntityPerClause = sEntityPerClause.Replace("tdProducts.", "p.", true);
+                sEntityPerClause = dorrador.Sys.Tools.StringFunctions.Replace(sEntityPerClause, "tdProducts.", "p.", true);
                 sClause = DataTools.gsClauseAnd(sClause, sEntityPerClause);
             }
             return sClause;

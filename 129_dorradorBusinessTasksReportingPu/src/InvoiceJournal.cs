@@ -305,7 +305,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             sClause = sClause + sWhere;
             // The key filter is added only when a key was picked, so the first call sums across
             // all tax keys.
-            sClause = gsClauseAnd(sClause, "tdPurchaseOrderTaxes.TaxKey=" + glCInt(sTaxKey).ToString(), sTaxKey.bIsNotNullOrEmpty());
+            sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "tdPurchaseOrderTaxes.TaxKey=" + glCInt(sTaxKey).ToString(), sTaxKey.bIsNotNullOrEmpty());
             rsResult = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sClause);
 
 
@@ -433,7 +433,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             // part.
             if (gsGetXMLText(sParams, "chkAllDivisions").bIsNullOrEmpty())
             {
-                sClause = gsClauseAnd(sClause, "tdPurchaseOrders.DivisionNr=" +
+                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "tdPurchaseOrders.DivisionNr=" +
                     oClientInfo.oClientProperties.lDivisionNr.ToString());
                 nDivision = oClientInfo.oClientProperties.lDivisionNr;
             }
@@ -448,20 +448,20 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 case "1":      //Kontrolldruck
                     // The preview applies each number and date bound only when it was entered, so
                     // an empty field leaves that side open.
-                    sClause = gsClauseAnd(sClause, "OrderNumber>=" + sFrom.gs2Sql(), sFrom.bIsNotNullOrEmpty());
+                    sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "OrderNumber>=" + sFrom.gs2Sql(), sFrom.bIsNotNullOrEmpty());
 
                     sDateFrom = gsGetXMLText(sParams, "txtBookingDateFrom");
                     sDateTo = gsGetXMLText(sParams, "txtBookingDateTo");
 
                     // A date bound is added only when the text parses as a date; other input is
                     // ignored.
-                    sClause = gsClauseAnd(sClause, "BookingDate>=" +
+                    sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "BookingDate>=" +
                         gsDate2Sql(sDateFrom), DataTypeFunctions.IsDate(sDateFrom));
 
-                    sClause = gsClauseAnd(sClause, "BookingDate<=" +
+                    sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "BookingDate<=" +
                         gsDate2Sql(sDateTo), DataTypeFunctions.IsDate(sDateTo));
 
-                    sClause = gsClauseAnd(sClause, "OrderNumber<=" +
+                    sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "OrderNumber<=" +
                         sTo.gs2Sql(), sTo.bIsNotNullOrEmpty());
                     break;
 
@@ -474,7 +474,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                         "PurchaseInvoiceJournal_LastOrderNr", "", nDivision,
                         glCInt(gsGetXMLText(sParams, "cboYear")));
 
-                    sClause = gsClauseAnd(sClause, "OrderNumber>" + sLastPart.gs2Sql(), sLastPart.bIsNotNullOrEmpty());
+                    sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "OrderNumber>" + sLastPart.gs2Sql(), sLastPart.bIsNotNullOrEmpty());
 
                     // The run must stop before the first order still below state 3. This keeps
                     // each numbered part a gap-free block of fully booked documents.
@@ -484,7 +484,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                     {
                         //Es gibt keine Belege, die noch nicht OK-verbucht sind.
                         if (sTo.bIsNotNullOrEmpty())
-                            sClause = gsClauseAnd(sClause, "OrderNumber<=" + sTo.gs2Sql());
+                            sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "OrderNumber<=" + sTo.gs2Sql());
                     }
                     else
                     {
@@ -498,12 +498,12 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                             // "A100" and the first unfinished order "A050", the filter becomes
                             // OrderNumber < "A050".
                             if (string.Compare(sTo, sOrderNr) < 0)
-                                sClause = gsClauseAnd(sClause, "OrderNumber<=" + sTo.gs2Sql());
+                                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "OrderNumber<=" + sTo.gs2Sql());
                             else
-                                sClause = gsClauseAnd(sClause, "OrderNumber<" + sOrderNr.gs2Sql());
+                                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "OrderNumber<" + sOrderNr.gs2Sql());
                         }
                         else
-                            sClause = gsClauseAnd(sClause, "OrderNumber<" + sOrderNr.gs2Sql());
+                            sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "OrderNumber<" + sOrderNr.gs2Sql());
 
                     }
 

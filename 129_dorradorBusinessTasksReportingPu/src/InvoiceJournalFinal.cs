@@ -91,7 +91,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders {
 
 			sOrderNumber="";
 			sCurrUnit=Currencies.gsCurrUnitInternal(oClientInfo);
-			lPageSize=Settings.glGetPageSize(oClientInfo);
+			lPageSize=Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			sSQL="SELECT tdPurchaseOrders.OrderID AS EntityPurchaseOrders, tdPurchaseOrders.OrderNumber, ";
             sSQL+="ReferenceOrderNumber, ";
@@ -277,7 +277,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders {
 			lCount=DataTypeFunctions.glCInt(oRS.get_Fields(0).Value);
 			
 			if (lCount>0) {
-				int lPageSize=Settings.glGetPageSize(oClientInfo);
+				int lPageSize=Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				// This is the ceiling of rows per page. For example, 45 rows with a page size of
 				// 20 gives (44)/20+1 = 3.
 				int lPageCount=(lCount-1)/lPageSize + 1;

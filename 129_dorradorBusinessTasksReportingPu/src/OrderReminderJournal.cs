@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             string str;
             Recordset recordset;
             string str2 = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
-            if (Extensions.bIsNullOrEmpty(str2))
+            if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(str2))
             {
                 return "";
             }
@@ -120,13 +120,13 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             string s = "txtDateFrom:PO.BookingDate>=$Date$;txtDateTo:PO.BookingDate<=$Date$;txtCreator:PO.UserName='$1'";
             str2 = XmlFunctions.gsBuildClauseFromXML(s, sParams);
             // Without the all-divisions option the list is limited to the user's own division.
-            if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
+            if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
             {
-                str2 = Extensions.gsClauseAnd(str2, "PO.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
+                str2 = dorrador.Sys.Data.Extensions.gsClauseAnd(str2, "PO.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
             }
             // The order type condition is always added, so the parameters can only narrow the set
             // of reminded orders.
-            str2 = Extensions.gsClauseAnd(str2, "PO.OrderType=12");
+            str2 = dorrador.Sys.Data.Extensions.gsClauseAnd(str2, "PO.OrderType=12");
             return str2;
         }
 

@@ -128,7 +128,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 clauseFields = DataTools.gsClauseAnd(clauseFields, "OrderState=" + DataTypeFunctions.glCInt(str).ToString());
             }
             str = XmlFunctions.gsGetXMLText(sParams, "cboManualOrderState", "");
-            if (Extensions.bIsNotNullOrEmpty(str))
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(str))
             {
                 clauseFields = DataTools.gsClauseAnd(clauseFields, "ManualOrderState=" + DataTypeFunctions.glCInt(str).ToString());
             }
@@ -146,7 +146,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                     clauseFields = DataTools.gsClauseAnd(clauseFields, "ta.TransferStatus=" + DataTypeFunctions.glCInt(str).ToString());
                 }
             }
-            if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
+            if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
             {
                 clauseFields = DataTools.gsClauseAnd(clauseFields, "po.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
             }

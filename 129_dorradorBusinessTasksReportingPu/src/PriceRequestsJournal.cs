@@ -23,7 +23,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             string clauseFields = "";
             // Both flags are only set in the page count, so that call must come first for header,
             // body and info string to match.
-            this.mbShowPositions = Extensions.bIsNotNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkPositions", ""));
+            this.mbShowPositions = dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkPositions", ""));
             this.mbShowVariants = Editions.gbCheckUserEditions(oClientInfo, "WWS4");
             tables = "tdPurchaseOrders PO INNER JOIN tdPriceRequestJournal PRJ ON PRJ.OrderID=PO.OrderID INNER JOIN tdSuppliers S on S.SupplierID=PO.SupplierID  INNER JOIN tdAddresses A on A.AddressID=S.AddressID ";
             // With positions each item line is a row, so the count must use the same joins as the

@@ -1,4 +1,5 @@
 using System;
+using dorrador.Sys.Data;
 //----------------------------------------------------------------------
 namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 {
@@ -12,27 +13,27 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			string sDivisionDesc;
 			string sCompareValues = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
 			if (sDivisionNr.bIsNullOrEmpty() == true)
-				sCaption = oClientInfo.gsTranslate("Betriebsstättenumsätze nach Perioden");
+				sCaption = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Betriebsstättenumsätze nach Perioden");
 			else
 			{
 				sDivisionDesc = Sys.Main.Entities.gsGetEntityDesc(oClientInfo, "Divisions", sDivisionNr);
-				sCaption = oClientInfo.gsTranslate("Umsätze für Betriebsstätte");
-				sCaption = sCaption + " " + sDivisionDesc + " " + oClientInfo.gsTranslate("nach Perioden");
+				sCaption = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Umsätze für Betriebsstätte");
+				sCaption = sCaption + " " + sDivisionDesc + " " + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "nach Perioden");
 			}
 			if (sCompareValues != "0")
 			{
 				sCaption += "<BR>";
 				if (sCompareValues == "1")
-				  sCaption = sCaption + " " + oClientInfo.gsTranslate("im Vergleich zu Vorjahreswerten");
+				  sCaption = sCaption + " " + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "im Vergleich zu Vorjahreswerten");
 				else
-				  sCaption = sCaption + " " + oClientInfo.gsTranslate("im Vergleich zu Planwerten");
+				  sCaption = sCaption + " " + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "im Vergleich zu Planwerten");
 			}
 			string sCurrency = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCurrency", "");
 			// Rate info is taken for the current client period, not for the report year.
 			string sCurrRateInfo = dorrador.Sys.Main.Currencies.gsCurrRateInfo(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod, sCurrency, 0);			
-			sCaption = sCaption + " (" + oClientInfo.gsTranslate("in") + " " + sCurrency;
+			sCaption = sCaption + " (" + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "in") + " " + sCurrency;
 			if (sCurrRateInfo.bIsNotNullOrEmpty())
-				sCaption = sCaption + " - " + oClientInfo.gsTranslate("Kurs") + ": " + sCurrRateInfo;
+				sCaption = sCaption + " - " + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kurs") + ": " + sCurrRateInfo;
 			sCaption += " )";
 			return sCaption;
 		}
@@ -95,7 +96,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			int lPageSize;
 			string sCompareValues = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
 			string sCompareMode = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
-			lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo);
+			lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			// The multiplier is applied to turnover only; quantities are never converted.
 			string sCurrFac = msGetCurrencyMultiplier(oClientInfo, sParams);
 			switch (sCompareValues)
@@ -201,7 +202,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
 			// The footer has one cell for the period column and one for the description column
 			// before the sums, matching the header column order.
-			oRptFooter.gAddItem(oClientInfo.gsTranslate("Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
+			oRptFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.HALIGN_RIGHT, "");
 			// Quantity cells are added only when the SingleQuantities property is nonzero, while
 			// the header always has quantity columns.
 			if (mbQuantity(oClientInfo) == true)
@@ -228,7 +229,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		//........................................
 		public int glGetRptPageCount(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo);
+			int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			// Page count uses the same period clause as the body query, so both count the rows of
 			// tdPeriods in the chosen year.
 			int lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams, false, false));

@@ -144,9 +144,9 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             }
             if (sCompareValues == "2")
             {
-                sSql = sSql.Replace("b.Quantity", "b.QuantityBudget", true);
-                sSql = sSql.Replace("b.Turnover", "b.TurnoverBudget", true);
-                sSql = sSql.Replace("vwStatPurchaseDivisions AS b", "tdBudgetPurchaseDivisions AS b", true);
+                sSql = StringFunctions.Replace(sSql, "b.Quantity", "b.QuantityBudget", true);
+                sSql = StringFunctions.Replace(sSql, "b.Turnover", "b.TurnoverBudget", true);
+                sSql = StringFunctions.Replace(sSql, "vwStatPurchaseDivisions AS b", "tdBudgetPurchaseDivisions AS b", true);
             }
             oRst = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSql);
             return oRst;

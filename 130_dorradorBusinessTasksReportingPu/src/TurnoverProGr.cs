@@ -65,16 +65,16 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			    case "0":
 			        oHeader.gAddItem("100", "Artikelgruppe", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
 			        oHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
-			        oHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nMultiline: mnQuantityStyle(oClientInfo));
+			        oHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nStyles: mnQuantityStyle(oClientInfo));
 			        oHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 			        break;
 			    case "1":
 			        oHeader.gAddItem("70", "ArtikelGr", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
 			        oHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
-			        oHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nMultiline: mnQuantityStyle(oClientInfo));
-			        oHeader.gAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nMultiline: mnQuantityStyle(oClientInfo));
+			        oHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nStyles: mnQuantityStyle(oClientInfo));
+			        oHeader.gAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nStyles: mnQuantityStyle(oClientInfo));
 			        if (bTimeValues)
-			            oHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nMultiline: mnQuantityStyle(oClientInfo));
+			            oHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nStyles: mnQuantityStyle(oClientInfo));
 			        oHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 			        oHeader.gAddItem("70", "Vergl.Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 			        if (bTimeValues)
@@ -83,10 +83,10 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			    case "2":
 			        oHeader.gAddItem("70", "ArtikelGr", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
 			        oHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
-			        oHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nMultiline: mnQuantityStyle(oClientInfo));
-			        oHeader.gAddItem("70", "Planmenge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nMultiline: mnQuantityStyle(oClientInfo));
+			        oHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nStyles: mnQuantityStyle(oClientInfo));
+			        oHeader.gAddItem("70", "Planmenge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nStyles: mnQuantityStyle(oClientInfo));
 			        if (bTimeValues)
-			            oHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nMultiline: mnQuantityStyle(oClientInfo));
+			            oHeader.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, nStyles: mnQuantityStyle(oClientInfo));
 			        oHeader.gAddItem("70", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 			        oHeader.gAddItem("70", "Planumsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 			        if (bTimeValues)

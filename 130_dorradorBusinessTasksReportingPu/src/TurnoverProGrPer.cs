@@ -6,7 +6,6 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Permissions;
-using dorrador.Sys.Tools.UTF16;
 using static dorrador.Sys.Data.Extensions;
 using static dorrador.Sys.Tools.DataTypeFunctions;
 using static dorrador.Sys.Tools.StringFunctions;
@@ -15,12 +14,8 @@ using static dorrador.Sys.Data.DataTools;
 using static dorrador.Sys.Xml.XmlFunctions;
 using static dorrador.Sys.Main.Settings;
 using static dorrador.Sys.Main.Dictionary;
-using static dorrador.Sys.Tools.Registry;
-using static dorrador.Sys.Tools.FileIO;
-using static dorrador.Sys.Permissions.PermissionHandling;
 using static dorrador.Sys.Main.PublicEnums;
 using static dorrador.Sys.Data.PublicEnums;
-using static dorrador.Sys.Tools.PublicEnums;
 //
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
@@ -48,7 +43,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			sCompareMode = gsGetXMLText(sParams, "cboCompareValues", "0");
 
 			sProductGroup = gsGetXMLText(sParams, "cboProductGroup", "");
-			if (bIsNotNullOrEmpty(sProductGroup)) {
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sProductGroup)) {
 				functionReturnValue = Replace(gsTranslate(oClientInfo, "Umsätze Artikelgruppe $1 nach Perioden im Einkauf"), "$1", sProductGroup, true);
 			} else {
 				functionReturnValue = gsTranslate(oClientInfo, "Umsätze aller Artikelgruppen nach Perioden im Einkauf");
@@ -68,7 +63,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			// factor uses, not the year chosen for the report.
 			sCurrUnitPM = dorrador.Sys.Main.Currencies.gsCurrRateInfo(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod, sCurrency);
 			functionReturnValue = functionReturnValue + " (" + gsTranslate(oClientInfo, "in") + " " + sCurrency;
-			if (bIsNotNullOrEmpty(sCurrUnitPM)) {
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCurrUnitPM)) {
 				functionReturnValue = functionReturnValue + " - " + gsTranslate(oClientInfo, "Kurs") + ": " + sCurrUnitPM;
 			}
 			functionReturnValue = functionReturnValue + " )";
@@ -180,8 +175,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 					rsData = rsDataComp;
 				}
 				while (!rsData.EOF) {
-					rsData.Fields("CompQuantity").Value = mcCompare(rsData.Fields("SumQuantity").cValue, rsData.Fields("SumQuantityBudget").cValue, sCompareMode);
-					rsData.Fields("CompTurnover").Value = mcCompare(rsData.Fields("SumTurnover").cValue, rsData.Fields("SumTurnoverBudget").cValue, sCompareMode);
+					rsData.get_Fields("CompQuantity").Value = mcCompare(rsData.get_Fields("SumQuantity").cValue, rsData.get_Fields("SumQuantityBudget").cValue, sCompareMode);
+					rsData.get_Fields("CompTurnover").Value = mcCompare(rsData.get_Fields("SumTurnover").cValue, rsData.get_Fields("SumTurnoverBudget").cValue, sCompareMode);
 					rsData.MoveNext();
 				}
 				// The cursor is put back on the first row so the caller reads the page from its
@@ -229,19 +224,19 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			// Quantity cells are only added when single quantities are enabled. When they are
 			// disabled, the header's quantity columns get style 8 from mnQuantityStyle.
 			if (mbQuantity(oClientInfo)) {
-				oRptFooter.gAddItem(Format(rsGrandTotals.Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+				oRptFooter.gAddItem(Format(rsGrandTotals.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 				if (sCompareValues != "0") {
-					oRptFooter.gAddItem(Format(rsGrandTotalsComp.Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+					oRptFooter.gAddItem(Format(rsGrandTotalsComp.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 					if (sCompareMode != "0") {
-						oRptFooter.gAddItem(Format(mcCompare(rsGrandTotals.Fields("SumQuantity").cValue, rsGrandTotalsComp.Fields("SumQuantity").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+						oRptFooter.gAddItem(Format(mcCompare(rsGrandTotals.get_Fields("SumQuantity").cValue, rsGrandTotalsComp.get_Fields("SumQuantity").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 					}
 				}
 			}
-			oRptFooter.gAddItem(Format(rsGrandTotals.Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+			oRptFooter.gAddItem(Format(rsGrandTotals.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 			if (sCompareValues != "0") {
-				oRptFooter.gAddItem(Format(rsGrandTotalsComp.Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+				oRptFooter.gAddItem(Format(rsGrandTotalsComp.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 				if (sCompareMode != "0") {
-					oRptFooter.gAddItem(Format(mcCompare(rsGrandTotals.Fields("SumTurnover").cValue, rsGrandTotalsComp.Fields("SumTurnover").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+					oRptFooter.gAddItem(Format(mcCompare(rsGrandTotals.get_Fields("SumTurnover").cValue, rsGrandTotalsComp.get_Fields("SumTurnover").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
 				}
 			}
 
@@ -338,24 +333,24 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			string sProductGroupsFrom;
 
 			sProductGroups = gsGetXMLText(sParams, "cboProductGroup", Convert.ToString(0));
-			if (bIsNotNullOrEmpty(sProductGroups)) {
-				if (bIsNullOrEmpty(gsGetXMLText(sParams, "chkSubGroups", ""))) {
-					sReturn = " AND tdSub.ProductGroup=" + gs2Sql(sProductGroups);
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sProductGroups)) {
+				if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(gsGetXMLText(sParams, "chkSubGroups", ""))) {
+					sReturn = " AND tdSub.ProductGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sProductGroups);
 				} else {
 					// With subgroups included, every group whose tree path starts with the chosen
 					// group's path is matched. If the group has no tree path, only the group
 					// itself is filtered.
-					sProductGroupsFrom = gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + gs2Sql(sProductGroups));
-					if (bIsNotNullOrEmpty(sProductGroupsFrom)) {
-						sReturn = " AND tdSub.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + gs2Sql(sProductGroupsFrom + "%") + ")";
+					sProductGroupsFrom = gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + dorrador.Sys.Data.Extensions.gs2Sql(sProductGroups));
+					if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sProductGroupsFrom)) {
+						sReturn = " AND tdSub.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + dorrador.Sys.Data.Extensions.gs2Sql(sProductGroupsFrom + "%") + ")";
 					} else {
-						sReturn = " AND tdSub.ProductGroup=" + gs2Sql(sProductGroups);
+						sReturn = " AND tdSub.ProductGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sProductGroups);
 					}
 				}
 			}
 
 			// Without the all-divisions flag, only the user's current division is counted.
-			if (bIsNullOrEmpty(gsGetXMLText(sParams, "chkAllDivisions", ""))) {
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(gsGetXMLText(sParams, "chkAllDivisions", ""))) {
 				sReturn = sReturn + " AND tdSub.DivisionNr=" + Convert.ToString(oClientInfo.oClientProperties.lDivisionNr);
 			}
 

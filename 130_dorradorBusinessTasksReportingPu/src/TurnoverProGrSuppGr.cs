@@ -94,8 +94,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeRight);
             oFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.wfeRight);
             if (mbQuantity(oClientInfo))
-                oFooter.gAddItem(StringFunctions.Format(rs.Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfeRight);
-            oFooter.gAddItem(StringFunctions.Format(rs.Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfeRight);
+                oFooter.gAddItem(StringFunctions.Format(rs.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfeRight);
+            oFooter.gAddItem(StringFunctions.Format(rs.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfeRight);
 
             return oFooter;
         }
@@ -205,9 +205,9 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
         {
             if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue",
                 "tdGeneralProperties", "PropertyName='SingleQuantities'", 0) == 0)
-                return (int)PublicEnums.wfEnumReportColumnStyle.wfeCSHiddenCell;
+                return (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden;
             else
-                return (int)PublicEnums.wfEnumReportColumnStyle.wfeCSDefault;
+                return 0;
         }
     }
 }

@@ -84,9 +84,9 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
                         // Vergleichswerte: KEINE
                         functionReturnValue.gAddItem("100", "Artikelnummer", wfEnumAligns.alLeft);
                         functionReturnValue.gAddItem("*", "Kurzbezeichnung");
-                        functionReturnValue.gAddItem("150", "Kurzbez.(Zusatz)", wfEnumAligns.alLeft, "", (int)wfEnumHeaderAligns.halNotAttribute);
-                        functionReturnValue.gAddItem("150", "Bezeichnung", wfEnumAligns.alLeft, "", (int)wfEnumHeaderAligns.halNotAttribute);
-                        functionReturnValue.gAddItem("150", "Bezeichnung(Zusatz)", wfEnumAligns.alLeft, "", (int)wfEnumHeaderAligns.halNotAttribute);
+                        functionReturnValue.gAddItem("150", "Kurzbez.(Zusatz)", wfEnumAligns.alLeft, "", 0);
+                        functionReturnValue.gAddItem("150", "Bezeichnung", wfEnumAligns.alLeft, "", 0);
+                        functionReturnValue.gAddItem("150", "Bezeichnung(Zusatz)", wfEnumAligns.alLeft, "", 0);
                         functionReturnValue.gAddItem("100", "Menge", wfEnumAligns.alRight);
                         functionReturnValue.gAddItem("40", "BME", wfEnumAligns.alLeft);
                         functionReturnValue.gAddItem("100", "Umsatz", wfEnumAligns.alRight);
@@ -98,9 +98,9 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
                         // Vergleichswerte: ISTWERTE
                         functionReturnValue.gAddItem("70", "ArtikelNr", wfEnumAligns.alLeft);
                         functionReturnValue.gAddItem("*", "Kurzbezeichnung");
-                        functionReturnValue.gAddItem("150", "Kurzbez.(Zusatz)", wfEnumAligns.alLeft, "", (int)wfEnumHeaderAligns.halNotAttribute);
-                        functionReturnValue.gAddItem("150", "Bezeichnung", wfEnumAligns.alLeft, "", (int)wfEnumHeaderAligns.halNotAttribute);
-                        functionReturnValue.gAddItem("150", "Bezeichnung(Zusatz)", wfEnumAligns.alLeft, "", (int)wfEnumHeaderAligns.halNotAttribute);
+                        functionReturnValue.gAddItem("150", "Kurzbez.(Zusatz)", wfEnumAligns.alLeft, "", 0);
+                        functionReturnValue.gAddItem("150", "Bezeichnung", wfEnumAligns.alLeft, "", 0);
+                        functionReturnValue.gAddItem("150", "Bezeichnung(Zusatz)", wfEnumAligns.alLeft, "", 0);
                         functionReturnValue.gAddItem("70", "Menge", wfEnumAligns.alRight);
                         functionReturnValue.gAddItem("70", "Vergl.Menge", wfEnumAligns.alRight);
                         functionReturnValue.gAddItem("40", "BME", wfEnumAligns.alLeft);
@@ -118,9 +118,9 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
                         // Vergleichswerte: PLANWERTE
                         functionReturnValue.gAddItem("70", "ArtikelNr", wfEnumAligns.alLeft);
                         functionReturnValue.gAddItem("*", "Kurzbezeichnung");
-                        functionReturnValue.gAddItem("150", "Kurzbez.(Zusatz)", wfEnumAligns.alLeft, "", (int)wfEnumHeaderAligns.halNotAttribute);
-                        functionReturnValue.gAddItem("150", "Bezeichnung", wfEnumAligns.alLeft, "", (int)wfEnumHeaderAligns.halNotAttribute);
-                        functionReturnValue.gAddItem("150", "Bezeichnung(Zusatz)", wfEnumAligns.alLeft, "", (int)wfEnumHeaderAligns.halNotAttribute);
+                        functionReturnValue.gAddItem("150", "Kurzbez.(Zusatz)", wfEnumAligns.alLeft, "", 0);
+                        functionReturnValue.gAddItem("150", "Bezeichnung", wfEnumAligns.alLeft, "", 0);
+                        functionReturnValue.gAddItem("150", "Bezeichnung(Zusatz)", wfEnumAligns.alLeft, "", 0);
                         functionReturnValue.gAddItem("70", "Menge", wfEnumAligns.alRight);
                         functionReturnValue.gAddItem("70", "Planmenge", wfEnumAligns.alRight);
                         functionReturnValue.gAddItem("40", "BME", wfEnumAligns.alLeft);

@@ -185,19 +185,19 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat {
          oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
          oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
          if (mbQuantity(oClientInfo)) {
-            oRptFooter.gAddItem(oDynaset.get_Fields("SumQuantity").cValue.gsFormat("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
+            oRptFooter.gAddItem(StringFunctions.Format(oDynaset.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
             if (sCompareValues != "0") {
-               oRptFooter.gAddItem(oDynasetComp.get_Fields("SumQuantity").cValue.gsFormat("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
+               oRptFooter.gAddItem(StringFunctions.Format(oDynasetComp.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
                if (sCompareMode != "0") {
-                  oRptFooter.gAddItem(mcCompare(oDynaset.get_Fields("SumQuantity").cValue, oDynasetComp.get_Fields("SumQuantity").cValue, sCompareMode).gsFormat("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
+                  oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oDynaset.get_Fields("SumQuantity").cValue, oDynasetComp.get_Fields("SumQuantity").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
                }
             }
          }
-         oRptFooter.gAddItem(oDynaset.get_Fields("SumTurnover").cValue.gsFormat("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
+         oRptFooter.gAddItem(StringFunctions.Format(oDynaset.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
          if (sCompareValues != "0") {
-            oRptFooter.gAddItem(oDynasetComp.get_Fields("SumTurnover").cValue.gsFormat("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
+            oRptFooter.gAddItem(StringFunctions.Format(oDynasetComp.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
             if (sCompareMode != "0") {
-               oRptFooter.gAddItem(mcCompare(oDynaset.get_Fields("SumTurnover").cValue, oDynasetComp.get_Fields("SumTurnover").cValue, sCompareMode).gsFormat("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
+               oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oDynaset.get_Fields("SumTurnover").cValue, oDynasetComp.get_Fields("SumTurnover").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignFar);
             }
          }
          return oRptFooter;

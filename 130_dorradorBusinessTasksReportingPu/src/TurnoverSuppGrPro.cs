@@ -71,7 +71,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		{
 			Recordset grsGetRptBodyRet = default;
 			Recordset oRs;
-			int lPageSize = Settings.glGetPageSize(oClientInfo);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sSql = default;
 			string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
@@ -117,7 +117,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
 			int glGetRptPageCountRet = default;
-			int lPageSize = Settings.glGetPageSize(oClientInfo);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			int lCount;
 
 			lCount = DataMethods.glGetDBCount(oClientInfo, "tdStatPurchaseDetail LEFT JOIN tdProducts ON " + " tdStatPurchaseDetail.ProductID=tdProducts.ProductID ", msGetClause(oClientInfo, sParams), "DISTINCT tdStatPurchaseDetail.ProductID");

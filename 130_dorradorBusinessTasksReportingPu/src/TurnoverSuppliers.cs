@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             sTemp = Currencies.gsCurrRateInfo(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod, sCurr, 0);
 
             sCaption += " (" + Dictionary.gsTranslate(oClientInfo, "in") + " " + sCurr;
-            if (Extensions.bIsNotNullOrEmpty(sTemp))
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sTemp))
                 sCaption += " - " + Dictionary.gsTranslate(oClientInfo, "Kurs") + ": " + sTemp;
             sCaption += " )";
 
@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			oHeaderRow = new clsRptHeader();
 			oHeaderRow.gAddItem("100", "Lieferantennr", wfEnumAligns.eftALeft);
 			oHeaderRow.gAddItem("*", "Kurzbezeichnung", wfEnumAligns.eftALeft);
-			oHeaderRow.gAddItem("120", "E-Mail", wfEnumAligns.eftALeft, "", (int)wfEnumAlignmentStyles.eplNoIndention);
+			oHeaderRow.gAddItem("120", "E-Mail", wfEnumAligns.eftALeft, "", 0);
 
 			switch (XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0"))
 			{
@@ -319,20 +319,20 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
 			// Gruppe
 			sTemp = XmlFunctions.gsGetXMLText(sParams, "cboSupplierGroup", "");
-			if (Extensions.bIsNotNullOrEmpty(sTemp))
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sTemp))
 			{
-				if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkSubGroups", "")))
+				if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkSubGroups", "")))
 				{
-					sClause = DataTools.gsClauseAnd(sClause, "c.SupplierGroup=" + Extensions.gs2Sql(sTemp));
+					sClause = DataTools.gsClauseAnd(sClause, "c.SupplierGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sTemp));
 				}
 				else
 				{
 					sTree = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups",
-								"SupplierGroupName=" + Extensions.gs2Sql(sTemp), "", wfEnumDataSources.wfDataSourceData);
-					if (Extensions.bIsNotNullOrEmpty(sTree))
-						sClause = DataTools.gsClauseAnd(sClause, "c.SupplierGroup IN (SELECT SupplierGroupName FROM tdSupplierGroups WHERE SupplierGroupTree LIKE " + Extensions.gs2Sql(sTree + "%") + ")");
+								"SupplierGroupName=" + dorrador.Sys.Data.Extensions.gs2Sql(sTemp), "", wfEnumDataSources.wfDataSourceData);
+					if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sTree))
+						sClause = DataTools.gsClauseAnd(sClause, "c.SupplierGroup IN (SELECT SupplierGroupName FROM tdSupplierGroups WHERE SupplierGroupTree LIKE " + dorrador.Sys.Data.Extensions.gs2Sql(sTree + "%") + ")");
 					else
-						sClause = DataTools.gsClauseAnd(sClause, "c.SupplierGroup=" + Extensions.gs2Sql(sTemp));
+						sClause = DataTools.gsClauseAnd(sClause, "c.SupplierGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sTemp));
 				}
 			}
 
@@ -341,13 +341,13 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			{
 				sClient = "cboPeriodFrom:s.PurchasePeriod>=$1;cboPeriodTo:s.PurchasePeriod<=$1";
 				sTemp = XmlFunctions.gsBuildClauseFromXML(sClient, sParams);
-				sClause = DataTools.gsClauseAnd(sClause, "((" + sTemp + ") OR s.PurchasePeriod IS NULL)", Extensions.bIsNotNullOrEmpty(sTemp));
+				sClause = DataTools.gsClauseAnd(sClause, "((" + sTemp + ") OR s.PurchasePeriod IS NULL)", dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sTemp));
 
 				sClient = "cboComparePeriodFrom:b.PurchasePeriod>=$1;cboComparePeriodTo:b.PurchasePeriod<=$1";
 				sTemp = XmlFunctions.gsBuildClauseFromXML(sClient, sParams);
-				sClause = DataTools.gsClauseAnd(sClause, "((" + sTemp + ") OR b.PurchasePeriod IS NULL)", Extensions.bIsNotNullOrEmpty(sTemp));
+				sClause = DataTools.gsClauseAnd(sClause, "((" + sTemp + ") OR b.PurchasePeriod IS NULL)", dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sTemp));
 
-				if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
+				if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
 				{
 					sClause = DataTools.gsClauseAnd(sClause, "(s.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString() + " OR s.DivisionNr IS NULL)");
 					sClause = DataTools.gsClauseAnd(sClause, "(b.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString() + " OR b.DivisionNr IS NULL)");
@@ -363,13 +363,13 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 					sClient = "cboPeriodFrom:PurchasePeriod>=$1;cboPeriodTo:PurchasePeriod<=$1";
 				sClause = DataTools.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sClient, sParams));
 
-				if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
+				if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
 					sClause = DataTools.gsClauseAnd(sClause, "s.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
 			}
 
 			// Berechtigung
 			sTemp = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Suppliers");
-			if (Extensions.bIsNotNullOrEmpty(sTemp))
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sTemp))
 			{
 				sTemp = StringFunctions.Replace(sTemp, "tdSuppliers.", "c.", false);
 				sClause = DataTools.gsClauseAnd(sClause, sTemp);
@@ -421,7 +421,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		private int mnQuantityStyle(ClientInfo oClientInfo)
 		{
 			if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, wfEnumDataSources.wfDataSourceData) == 0)
-				return (int)wfEnumAlignmentStyles.eplDecimalPlaces;
+				return 0;
 			else
 				return 0;
 		}

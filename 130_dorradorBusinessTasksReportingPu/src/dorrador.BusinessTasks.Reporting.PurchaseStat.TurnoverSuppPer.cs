@@ -110,7 +110,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			int lPageSize = 0;
 			string sSumCompareValues = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
 			string sCompareMode = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
-			lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo);
+			lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sCurrMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 			switch (sSumCompareValues)
 			{
@@ -198,7 +198,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
 			int lPageSize;
 			int lRecordCount;
-			lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo);
+			lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			lRecordCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams, false, false));
 			if (lRecordCount > 0)
 				return (lRecordCount - 1) / lPageSize + 1;

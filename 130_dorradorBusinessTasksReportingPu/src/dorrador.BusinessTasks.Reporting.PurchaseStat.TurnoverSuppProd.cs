@@ -81,7 +81,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			Sys.Data.Recordset rsResult = default(Sys.Data.Recordset);
 			string sSQL;
 			int lPageSize = 0;
-			lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo);
+			lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sCurrMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 			string sOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "Artikelnummer");
 			if (sOrder == null || !Regex.IsMatch(sOrder, @"^[\w\., \[\]]+$"))
@@ -113,7 +113,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
 		public int glGetRptPageCount(Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo);
+			int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			int lRecordCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdStatPurchaseDetail LEFT JOIN tdProducts ON tdStatPurchaseDetail.ProductID=tdProducts.ProductID LEFT JOIN tdPurchaseOrderPos ON tdPurchaseOrderPos.OrderPosID = tdStatPurchaseDetail.OrderPosID", msGetClause(oClientInfo, sParams), "DISTINCT tdStatPurchaseDetail.ProductID");
 			if (lRecordCount > 0)
 				return (lRecordCount - 1) / lPageSize + 1;

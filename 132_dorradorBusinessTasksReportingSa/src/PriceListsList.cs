@@ -79,7 +79,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
             if (!System.Text.RegularExpressions.Regex.IsMatch(myStrOrderBy ?? "", @"^[\w\s.,\[\]]*$"))
                 myStrOrderBy = "pl.PriceListID";
             myStrWhere = msGetClause(oClientInfo, sParams);
-            if(bIsNotNullOrEmpty(myStrWhere)) myStrWhere = " WHERE " + myStrWhere;
+            if(dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(myStrWhere)) myStrWhere = " WHERE " + myStrWhere;
 
             // PriceListType and PriceDecimals are converted to varchar so that text can be written
             // into them later. ActionPriceList and PriceType start as empty strings and are filled
@@ -206,13 +206,13 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
             // WHERE-Clause für Preislistentyp einfügen
             string sPriceListType;
             sPriceListType = gsGetXMLText(sParams, "cboPriceListType");
-            if (bIsNotNullOrEmpty(sPriceListType))
-                sClause = gsClauseAnd(sClause, "pl.PriceListType = " + glCInt(sPriceListType));
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sPriceListType))
+                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "pl.PriceListType = " + glCInt(sPriceListType));
 
             string sCurrency;
             sCurrency = gsGetXMLText(sParams, "cboCurrency");
-            if (bIsNotNullOrEmpty(sCurrency))
-                sClause = gsClauseAnd(sClause, "pl.CurrUnit = " + sCurrency.gs2Sql());
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCurrency))
+                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "pl.CurrUnit = " + sCurrency.gs2Sql());
 
             // If the form has no checkbox value, it defaults to "0", which means not filtered.
             var chkValid = gbCBool(gsGetXMLText(sParams, "chkValidPrices", "0"));
@@ -226,20 +226,20 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
                    "or (ValidFrom <= $1 and ValidTo is null)" +
                    "or (ValidFrom <= $1 and ValidTo >= $1))";
                 str = Replace(str, "$1", DateTime.Today.gsDate2Sql());
-                sClause = gsClauseAnd(sClause, str);
+                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, str);
 
                 // Inactive lists are left out only when the validity filter is on.
-                sClause = gsClauseAnd(sClause, "Inactive=0");
+                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "Inactive=0");
             }
 
             string myStrPermissionClause;
             myStrPermissionClause = gsGetEntityPermissionClause(oClientInfo, "PriceLists");
-            if (bIsNotNullOrEmpty(myStrPermissionClause))
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(myStrPermissionClause))
             {
                 // The permission clause is written against the full table name, and it must be
                 // rewritten to the "pl" alias used in the query.
                 myStrPermissionClause = Replace(myStrPermissionClause, "tdPriceLists.", "pl.");
-                sClause = gsClauseAnd(sClause, myStrPermissionClause);
+                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, myStrPermissionClause);
             }
 
             return sClause;

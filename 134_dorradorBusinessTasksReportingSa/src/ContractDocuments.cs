@@ -22,7 +22,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
 			// An empty or missing chkShowActive means the inactive list, matching the Active = 0
 			// filter in msGetClause.
-			if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowActive")))
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowActive")))
 			{
 				functionReturnValue = Dictionary.gsTranslate(oClientInfo, "Vertragsliste (inaktive)");
 			}
@@ -66,7 +66,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			oRptHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
 			// When grouping is on, the contract type becomes the group name, so its column is left
 			// out here; this must stay in step with the SELECT in grsGetRptBody.
-			if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
 			{
 				oRptHeader.gAddItem("50", "Vertragskreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
 			}
@@ -96,7 +96,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
 			// With chkShowGroups set, the first column must be rptGroupName so rows can be grouped
 			// by contract type.
-			if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
 			{
 				sSQLBase = "SELECT ";
 			}
@@ -109,7 +109,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 						"tdSalesOrderContracts.ContractDesc, tdSalesOrderContracts.OrderID AS EntitySalesOrders, tdSalesOrders.OrderNumber, " +
 						"tdSalesOrderContracts.CustomerID AS EntityCustomers, tdCustomers.CustomerNumber, tdAddresses.Matchcode, ";
 
-			if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
 			{
 				sSQLBase += "tdSalesOrderContracts.ContractTypeName, ";
 			}
@@ -242,12 +242,12 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			sClause = DataTools.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sClauseExContracts, sParams));
 
 			string sContractTypeName = XmlFunctions.gsGetXMLText(sParams, "cboContractTypeName");
-			if (Extensions.bIsNotNullOrEmpty(sContractTypeName))
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sContractTypeName))
 			{
 				sClause = DataTools.gsClauseAnd(sClause, "tdSalesOrderContracts.ContractTypeName = " + sContractTypeName.gs2Sql());
 			}
 
-			if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowActive")))
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowActive")))
 			{
 				// Checkbox unchecked selects inactive contracts only; checked selects all with
 				// Active not 0.

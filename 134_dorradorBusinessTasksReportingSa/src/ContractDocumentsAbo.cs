@@ -23,7 +23,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
 			// An empty chkShowActive gives the inactive caption, matching the Active = 0 filter in
 			// msGetClause.
-			if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowActive")))
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowActive")))
 			{
 				functionReturnValue = Dictionary.gsTranslate(oClientInfo, "Vertragsliste (inaktive)");
 			}
@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			oRptHeader.gAddItem("*", "Matchcode", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
 			// Column list must line up with the SELECT order in grsGetRptBody, including the
 			// contract type column dropped when grouping.
-			if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
 			{
 				oRptHeader.gAddItem("50", "Vertragskreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlNone);
 			}
@@ -105,7 +105,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			// Must match the page size used in glGetRptPageCount so both agree on paging.
 			lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
-			if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
 			{
 				sSQLBase = "SELECT ";
 			}
@@ -119,7 +119,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 						"tdSalesOrderContracts.ContractDesc, tdSalesOrderContracts.OrderID AS EntitySalesOrders, tdSalesOrders.OrderNumber, " +
 						"tdSalesOrderContracts.CustomerID AS EntityCustomers, tdCustomers.CustomerNumber, tdAddresses.Matchcode, ";
 
-			if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowGroups")))
 			{
 				sSQLBase += "tdSalesOrderContracts.ContractTypeName, ";
 			}
@@ -293,12 +293,12 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			sClause = DataTools.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sClauseExContracts, sParams));
 
 			string sContractTypeName = XmlFunctions.gsGetXMLText(sParams, "cboContractTypeName");
-			if (Extensions.bIsNotNullOrEmpty(sContractTypeName))
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sContractTypeName))
 			{
 				sClause = DataTools.gsClauseAnd(sClause, "tdSalesOrderContracts.ContractTypeName = " + sContractTypeName.gs2Sql());
 			}
 
-			if (Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowActive")))
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkShowActive")))
 			{
 				// Unchecked shows only inactive contracts; checked shows those with Active not 0.
 				sClause = DataTools.gsClauseAnd(sClause, "tdSalesOrderContracts.Active = 0");

@@ -43,7 +43,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 		public wfIRptInterface.clsRptHeader goGetRptHeader(Sys.Data.ClientInfo oClientInfo, string sParams)
 		{
 			wfIRptInterface.clsRptHeader oHeader = new wfIRptInterface.clsRptHeader();
-			wfIRptInterface.PublicEnums.wfEnumStyles lRightsRevenues = wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleCellNumNumbers;
+			wfIRptInterface.PublicEnums.wfEnumStyles lRightsRevenues = 0;
 			// Without the SalesRevenue task permission both revenue columns stay in the header but
 			// are hidden, so the column count and order still match the query fields.
 			if (!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue")) {
@@ -68,8 +68,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 				oHeader.gAddItem("50", "Beginn");
 				oHeader.gAddItem("50", "Ende");
 				oHeader.gAddItem("50", "Bezug");
-				oHeader.gAddItem("50", "Vertreter", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleCellNumNumbers);
-				oHeader.gAddItem("50", "Vertriebsbetreuer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleCellNumNumbers);
+				oHeader.gAddItem("50", "Vertreter", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
+				oHeader.gAddItem("50", "Vertriebsbetreuer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
 			}
 			else
 			{

@@ -175,7 +175,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			{
 				// The totals are changed in place on a copy of the page. The original recordset is
 				// not reused afterwards.
-				Recordset rsCopy = rs.grsCopyRecordset();
+				Recordset rsCopy = dorrador.Sys.Data.DataTools.grsCopyRecordset(rs);
 				rs=null;
 				while (!rsCopy.EOF)
 				{
@@ -207,7 +207,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			{
                 if (XmlFunctions.gsGetXMLText(sParams, "chkShowCombinations", "").bIsNotNullOrEmpty())
 				{
-					Recordset rsCopy = rs.grsCopyRecordset();
+					Recordset rsCopy = dorrador.Sys.Data.DataTools.grsCopyRecordset(rs);
 					rs=null;
 					while (!rsCopy.EOF)
 					{

@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
         {
             clsRptHeader oItem = new clsRptHeader();
 
-            wfIRptInterface.PublicEnums.wfEnumStyles nCreateBackup = wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleDefault;
+            wfIRptInterface.PublicEnums.wfEnumStyles nCreateBackup = 0;
 
             // Without SalesRevenue permission the margin columns are hidden, though the body still
             // fills them.
@@ -750,23 +750,23 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
             if (XmlFunctions.gsGetXMLText(sParams, "chkShowDetails").bIsNullOrEmpty())
             {
                 // create fields
-                rsList.AddField(new Field(rsList, -1, "TimeRange", 30, DataTypeFunctions.wfEnumDataTypes.wfDataString));
-                rsList.AddField(new Field(rsList, -1, "Value", 8, DataTypeFunctions.wfEnumDataTypes.wfDataCurrency));
-                rsList.AddField(new Field(rsList, -1, "Revenue", 8, DataTypeFunctions.wfEnumDataTypes.wfDataCurrency));
-                rsList.AddField(new Field(rsList, -1, "RevenuePercent", 8, DataTypeFunctions.wfEnumDataTypes.wfDataCurrency));
+                rsList.AddField(new Field(rsList, -1, "TimeRange", 30, DataTypeFunctions.wfEnumDataTypes.wfDataTypeString));
+                rsList.AddField(new Field(rsList, -1, "Value", 8, DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber));
+                rsList.AddField(new Field(rsList, -1, "Revenue", 8, DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber));
+                rsList.AddField(new Field(rsList, -1, "RevenuePercent", 8, DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber));
             }
             else
             {
                 // create fields
-                rsList.AddField(new Field(rsList, -1, "rptGroupTimeRange", 30, DataTypeFunctions.wfEnumDataTypes.wfDataString));
-                rsList.AddField(new Field(rsList, -1, "EntityContracts", 4, DataTypeFunctions.wfEnumDataTypes.wfDataLong));
-                rsList.AddField(new Field(rsList, -1, "ContractNumber", 30, DataTypeFunctions.wfEnumDataTypes.wfDataString));
-                rsList.AddField(new Field(rsList, -1, "EntityCustomers", 4, DataTypeFunctions.wfEnumDataTypes.wfDataLong));
-                rsList.AddField(new Field(rsList, -1, "CustomerNumber", 30, DataTypeFunctions.wfEnumDataTypes.wfDataString));
-                rsList.AddField(new Field(rsList, -1, "Matchcode", 50, DataTypeFunctions.wfEnumDataTypes.wfDataString));
-                rsList.AddField(new Field(rsList, -1, "Value", 8, DataTypeFunctions.wfEnumDataTypes.wfDataCurrency));
-                rsList.AddField(new Field(rsList, -1, "Revenue", 8, DataTypeFunctions.wfEnumDataTypes.wfDataCurrency));
-                rsList.AddField(new Field(rsList, -1, "RevenuePercent", 8, DataTypeFunctions.wfEnumDataTypes.wfDataCurrency));
+                rsList.AddField(new Field(rsList, -1, "rptGroupTimeRange", 30, DataTypeFunctions.wfEnumDataTypes.wfDataTypeString));
+                rsList.AddField(new Field(rsList, -1, "EntityContracts", 4, DataTypeFunctions.wfEnumDataTypes.wfDataTypeLong));
+                rsList.AddField(new Field(rsList, -1, "ContractNumber", 30, DataTypeFunctions.wfEnumDataTypes.wfDataTypeString));
+                rsList.AddField(new Field(rsList, -1, "EntityCustomers", 4, DataTypeFunctions.wfEnumDataTypes.wfDataTypeLong));
+                rsList.AddField(new Field(rsList, -1, "CustomerNumber", 30, DataTypeFunctions.wfEnumDataTypes.wfDataTypeString));
+                rsList.AddField(new Field(rsList, -1, "Matchcode", 50, DataTypeFunctions.wfEnumDataTypes.wfDataTypeString));
+                rsList.AddField(new Field(rsList, -1, "Value", 8, DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber));
+                rsList.AddField(new Field(rsList, -1, "Revenue", 8, DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber));
+                rsList.AddField(new Field(rsList, -1, "RevenuePercent", 8, DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber));
             }
 
 
@@ -991,7 +991,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                     lWeekTo = DataTypeFunctions.DatePart("ww", dtPeriodTo);
                     lYearFrom = DataTypeFunctions.Year(dtPeriodFrom);
                     lYearTo = DataTypeFunctions.Year(dtPeriodTo);
-                    if (lWeekTo == 1) { if (DataTypeFunctions.Year(DataTypeFunctions.DateAdd("d", 4, (dtPeriodTo)) != DataTypeFunctions.Year(dtPeriodTo))) lWeekTo += 52; };
+                    if (lWeekTo == 1) { if (DataTypeFunctions.Year(DataTypeFunctions.DateAdd("d", 4, dtPeriodTo)) != DataTypeFunctions.Year(dtPeriodTo)) lWeekTo += 52; };
                     // Week bucket count uses 54 per year difference, while grsGetRptBody indexes
                     // weeks with 52 per year, so Daten is sized with spare slots for ranges that
                     // cross a year. A To date in week 1 that lies in the last days of December is

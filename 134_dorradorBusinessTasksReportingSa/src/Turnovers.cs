@@ -268,9 +268,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                 // In detail mode the period column name starts with rptGroup, which makes it the
                 // grouping value used for the group header.
                 oReturn.AddField(new Field(oReturn, -1, "rptGroupTimeRange", 30, DataTypeFunctions.wfEnumDataTypes.wfString));
-                oReturn.AddField(new Field(oReturn, -1, "EntityContracts", 4, DataTypeFunctions.wfEnumDataTypes.wfLong));
+                oReturn.AddField(new Field(oReturn, -1, "EntityContracts", 4, DataTypeFunctions.wfEnumDataTypes.wfDataTypeLong));
                 oReturn.AddField(new Field(oReturn, -1, "ContractNumber", 30, DataTypeFunctions.wfEnumDataTypes.wfString));
-                oReturn.AddField(new Field(oReturn, -1, "EntityCustomers", 4, DataTypeFunctions.wfEnumDataTypes.wfLong));
+                oReturn.AddField(new Field(oReturn, -1, "EntityCustomers", 4, DataTypeFunctions.wfEnumDataTypes.wfDataTypeLong));
                 oReturn.AddField(new Field(oReturn, -1, "CustomerNumber", 30, DataTypeFunctions.wfEnumDataTypes.wfString));
                 oReturn.AddField(new Field(oReturn, -1, "Matchcode", 50, DataTypeFunctions.wfEnumDataTypes.wfString));
                 oReturn.AddField(new Field(oReturn, -1, "Value", 8, DataTypeFunctions.wfEnumDataTypes.wfCurrency));

@@ -83,17 +83,17 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                 oHeader.gAddItem("20", "VertragsNr", wfIRptInterface.PublicEnums.wfEnumAligns.RPT_ALIGN_LEFT, "", 2);
                 oHeader.gAddItem("50", "Vertragskreis");
                 oHeader.gAddItem("30", "WKZ");
-                oHeader.gAddItem("50", "Netto", align: wfIRptInterface.PublicEnums.wfEnumAligns.RPT_ALIGN_RIGHT);
-                oHeader.gAddItem("50", "Steuer", align: wfIRptInterface.PublicEnums.wfEnumAligns.RPT_ALIGN_RIGHT);
-                oHeader.gAddItem("50", "Brutto", align: wfIRptInterface.PublicEnums.wfEnumAligns.RPT_ALIGN_RIGHT);
+                oHeader.gAddItem("50", "Netto", nAlign: wfIRptInterface.PublicEnums.wfEnumAligns.RPT_ALIGN_RIGHT);
+                oHeader.gAddItem("50", "Steuer", nAlign: wfIRptInterface.PublicEnums.wfEnumAligns.RPT_ALIGN_RIGHT);
+                oHeader.gAddItem("50", "Brutto", nAlign: wfIRptInterface.PublicEnums.wfEnumAligns.RPT_ALIGN_RIGHT);
                 // Document currency and period columns exclude each other; when both flags are set
                 // only the currency columns appear, the same as in the body query.
                 if (XmlFunctions.gsGetXMLText(sParams, "chkShowOrderCurr", "").bIsNotNullOrEmpty())
                 {
                     oHeader.gAddItem("30", "Wkz. Beleg");
-                    oHeader.gAddItem("50", "Netto Beleg", align: wfIRptInterface.PublicEnums.wfEnumAligns.RPT_ALIGN_RIGHT);
-                    oHeader.gAddItem("50", "Steuer Beleg", align: wfIRptInterface.PublicEnums.wfEnumAligns.RPT_ALIGN_RIGHT);
-                    oHeader.gAddItem("50", "Brutto Beleg", align: wfIRptInterface.PublicEnums.wfEnumAligns.RPT_ALIGN_RIGHT);
+                    oHeader.gAddItem("50", "Netto Beleg", nAlign: wfIRptInterface.PublicEnums.wfEnumAligns.RPT_ALIGN_RIGHT);
+                    oHeader.gAddItem("50", "Steuer Beleg", nAlign: wfIRptInterface.PublicEnums.wfEnumAligns.RPT_ALIGN_RIGHT);
+                    oHeader.gAddItem("50", "Brutto Beleg", nAlign: wfIRptInterface.PublicEnums.wfEnumAligns.RPT_ALIGN_RIGHT);
                 }
                 else if (XmlFunctions.gsGetXMLText(sParams, "chkShowIntervall", "").bIsNotNullOrEmpty())
                 {

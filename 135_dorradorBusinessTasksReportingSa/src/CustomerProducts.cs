@@ -109,7 +109,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
             string sClause;
             string sOrder;
             bool bPrice = false;
-            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo);
+            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sTables = " tdStatSalesOrderHistory AS h    INNER JOIN tdStatSalesOrderPosHistory AS hp ON h.OrderID = hp.OrderID   INNER JOIN tdProducts AS p ON hp.ProductID = p.ProductID   INNER JOIN tdSalesOrderTypes AS t ON h.OrderType = t.OrderType   LEFT JOIN tdSalesOrders AS sales ON sales.OrderId = hp.OrderID" + sAttrTables + "   LEFT JOIN tdSalesOrderGroups sg ON sg.SalesOrderGroupName = sales.SalesOrderGroup";
             sFields = "h.SalesDate, t.TypeInitials, h.OrderID AS EntitySalesOrders, h.OrderNumber,";
             if(Sys.Permissions.Editions.gbCheckUserEditions(oClientInfo, "WWS")) {
@@ -196,7 +196,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
         public int glGetRptPageCount(Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText) {
             int lPageSize;
             int lRecordCount;
-            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo);
+            lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             lRecordCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, " tdStatSalesOrderHistory AS h    INNER JOIN tdStatSalesOrderPosHistory AS hp ON h.OrderID = hp.OrderID   INNER JOIN tdProducts AS p ON hp.ProductID = p.ProductID   INNER JOIN tdSalesOrderTypes AS t ON h.OrderType = t.OrderType LEFT JOIN tdSalesOrders AS o ON h.OrderID = o.OrderID LEFT JOIN tdSalesOrderGroups sg ON sg.SalesOrderGroupName = o.SalesOrderGroup", msGetClause(oClientInfo, sParams));
             if(lRecordCount > 0)
                 return (lRecordCount - 1) / lPageSize + 1;
@@ -217,9 +217,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
         private string msGetClause(Sys.Data.ClientInfo oClientInfo, string sParams) {
             string sClause;
             sClause = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "FilterClause", "");
-            sClause = sClause.Replace("tdProducts.", "p.", true);
-            sClause = sClause.Replace("tdStatSalesOrderPosHistory.", "hp.", true);
-            sClause = sClause.Replace("tdStatSalesOrderHistory.", "h.", true);
+            sClause = dorrador.Sys.Tools.StringFunctions.Replace(sClause, "tdProducts.", "p.", true);
+            sClause = dorrador.Sys.Tools.StringFunctions.Replace(sClause, "tdStatSalesOrderPosHistory.", "hp.", true);
+            sClause = dorrador.Sys.Tools.StringFunctions.Replace(sClause, "tdStatSalesOrderHistory.", "h.", true);
             string sClauseIn = "txtProductFromExt:p.ProductNumber>='$1';txtProductToExt:p.ProductNumber<='$1';cboPeriodFrom:h.SalesPeriod>='$1';cboPeriodTo:h.SalesPeriod<='$1'";
             sClause = Sys.Data.DataTools.gsClauseAnd(sClause, Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sClauseIn, sParams));
             int lCustomer = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtCustomer", "0"));
@@ -282,7 +282,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
             }
             cFilterAttr = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtPosDesc", "");
             if(cFilterAttr.bIsNotNullOrEmpty()) {
-                cFilterAttr = cFilterAttr.Replace("*", "%", true);
+                cFilterAttr = dorrador.Sys.Tools.StringFunctions.Replace(cFilterAttr, "*", "%", true);
                 if(cFilterAttr.Left(1) != "%")
                     cFilterAttr = "%" + cFilterAttr;
                 if(cFilterAttr.Right(1) != "%")

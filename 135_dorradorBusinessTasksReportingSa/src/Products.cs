@@ -41,7 +41,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 			dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles wfStyleIntern;
 
 			if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", "")){
-				wfStyleIntern = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.Intern;
+				wfStyleIntern = 0;
 			}else{
 				wfStyleIntern = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.Hide;
 			}
@@ -50,27 +50,27 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 			oRptHeader.gAddItem("70", "Datum", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left);
 			oRptHeader.gAddItem("70", "Belegart", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left);
 			oRptHeader.gAddItem("70", "Belegnr.", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left);
-			oRptHeader.gAddItem("120", "Belegmemo", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", (int)dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.Intern);
-			oRptHeader.gAddItem("100", "Betreff", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", (int)dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.Intern);
-			oRptHeader.gAddItem("100", "Ihr Zeichen", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", (int)dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.Intern);
-			oRptHeader.gAddItem("100", "Ihr Beleg", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", (int)dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.Intern);
+			oRptHeader.gAddItem("120", "Belegmemo", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", 0);
+			oRptHeader.gAddItem("100", "Betreff", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", 0);
+			oRptHeader.gAddItem("100", "Ihr Zeichen", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", 0);
+			oRptHeader.gAddItem("100", "Ihr Beleg", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", 0);
 			if (dorrador.Sys.Permissions.Editions.gbCheckUserEditions(oClientInfo, "WWS")){
 				oRptHeader.gAddItem("70", "Projektnr.", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left);
 			}
 			oRptHeader.gAddItem("70", "Kundennr.", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left);
 			oRptHeader.gAddItem("*", "Kurzbezeichnung", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left);
-			oRptHeader.gAddItem("100", "Beleggruppe", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", (int)dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.Intern);
-			oRptHeader.gAddItem("50", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.QuantityBB);
+			oRptHeader.gAddItem("100", "Beleggruppe", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", 0);
+			oRptHeader.gAddItem("50", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
 			oRptHeader.gAddItem("50", "Einheit", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left);
-			dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeaderItem item = oRptHeader.goAddItem("50", "Einzelpreis", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.QuantityIB);
+			dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeaderItem item = oRptHeader.goAddItem("50", "Einzelpreis", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
 			item.sNumberFormat = "#,##0.00##";
 			oRptHeader.gAddItem("30", "Wkz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left);
-			item = oRptHeader.goAddItem("20", "PE", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.QuantityIB);
+			item = oRptHeader.goAddItem("20", "PE", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
 			item.sNumberFormat = "#,##0.####";
-			item = oRptHeader.goAddItem("20", "Preis", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.QuantityIB);
+			item = oRptHeader.goAddItem("20", "Preis", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
 			item.sNumberFormat = "#,##0.00##";
-			oRptHeader.gAddItem("50", "Rabatt", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.QuantityIB);
-			item = oRptHeader.goAddItem("100", "VK (in " + dorrador.Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.Price);
+			oRptHeader.gAddItem("50", "Rabatt", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
+			item = oRptHeader.goAddItem("100", "VK (in " + dorrador.Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
 			item.sNumberFormat = "#,##0.00##";
 			msColDescEK = "EK (in " + dorrador.Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")";
 			oRptHeader.gAddItem("100", msColDescEK, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)wfStyleIntern);

@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       bPerformanceIndex = XmlFunctions.gsGetXMLText(sParams,"cboCompareMode","0") != "0";
 
       //Access to sales revenue allowed?
-      if(!Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue")) nRevenueStyle = wfIRptInterface.PublicEnums.wfEnumStyles.wfxMaskSwissFormat;
+      if(!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue")) nRevenueStyle = 0;
 
       oRptHeader = new clsRptHeader();
       switch(sCompareValues) {
@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 	  oRptHeader.gAddItem("*","Bezeichnung",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignLeft,"");
 	  oRptHeader.gAddItem("100","Menge",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",mnQuantityStyle(oClientInfo));
 	  oRptHeader.gAddItem("100","Umsatz",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
-	  oRptHeader.gAddItem("100","Roherlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
+	  oRptHeader.gAddItem("100","Roherlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",(int)nRevenueStyle);
 	  break;
         case "1":
 	  oRptHeader.gAddItem("70","Periode",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignLeft,"");
@@ -91,9 +91,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 	  oRptHeader.gAddItem("70","Umsatz",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
 	  oRptHeader.gAddItem("70","Vergl.Umsatz",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
 	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
-	  oRptHeader.gAddItem("70","Roherlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
-	  oRptHeader.gAddItem("70","Vergl.Erlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
-	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
+	  oRptHeader.gAddItem("70","Roherlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",(int)nRevenueStyle);
+	  oRptHeader.gAddItem("70","Vergl.Erlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",(int)nRevenueStyle);
+	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",(int)nRevenueStyle);
 	  break;
         case "2":
 	  oRptHeader.gAddItem("70","Periode",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignLeft,"");
@@ -104,9 +104,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 	  oRptHeader.gAddItem("70","Umsatz",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
 	  oRptHeader.gAddItem("70","Planumsatz",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
 	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
-	  oRptHeader.gAddItem("70","Roherlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
-	  oRptHeader.gAddItem("70","Planerlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
-	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",nRevenueStyle);
+	  oRptHeader.gAddItem("70","Roherlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",(int)nRevenueStyle);
+	  oRptHeader.gAddItem("70","Planerlös",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",(int)nRevenueStyle);
+	  if(bPerformanceIndex) oRptHeader.gAddItem("60","%",wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"",(int)nRevenueStyle);
 	  break;
       }//switch
 
@@ -249,7 +249,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
           oRptFooter.gAddItem(StringFunctions.Format(mcCompare(oRstTotal.get_Fields("SumTurnover").cValue, oRstBudget.get_Fields("SumTurnover").cValue, sCompareMode),"#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
 	}//if
       }//if
-      if(Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue")) {
+      if(dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue")) {
         oRptFooter.gAddItem(StringFunctions.Format(oRstTotal.get_Fields("SumRevenue").cValue,"#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");
         if(sCompareValue != "0") {
 	  oRptFooter.gAddItem(StringFunctions.Format(oRstBudget.get_Fields("SumRevenue").cValue,"#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.wfxAlignRight,"");

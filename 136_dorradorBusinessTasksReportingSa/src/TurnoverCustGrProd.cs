@@ -1,4 +1,6 @@
 using System;
+using dorrador.Sys.Data;
+using dorrador.Sys.Tools;
 using System.Windows.Forms;
 
 namespace dorrador.BusinessTasks.Reporting.SalesStat
@@ -52,7 +54,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             string sParams)
         {
             wfIRptInterface.PublicEnums.wfEnumStyles nAmountStyle = 
-                wfIRptInterface.PublicEnums.wfEnumStyles.eEmpty;
+                0;
             if (!wfSysPermissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
                 nAmountStyle = wfIRptInterface.PublicEnums.wfEnumStyles.eHiddenColumn;
             

@@ -1,4 +1,6 @@
 using System;
+using dorrador.Sys.Data;
+using dorrador.Sys.Tools;
 using System.Collections.Generic;
 using System.Windows.Forms;
 
@@ -53,7 +55,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             string sParams)
         {
             wfIRptInterface.PublicEnums.wfEnumStyles nAmountStyle = 
-                wfIRptInterface.PublicEnums.wfEnumStyles.eEmpty;
+                0;
             if (!wfSysPermissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
                 nAmountStyle = wfIRptInterface.PublicEnums.wfEnumStyles.eHiddenColumn;
 
@@ -218,7 +220,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                     "tdGeneralProperties", "PropertyName='SingleQuantities'") == 0)
                 return (int)wfIRptInterface.PublicEnums.wfEnumStyles.eHiddenColumn;
             else
-                return (int)wfIRptInterface.PublicEnums.wfEnumStyles.eEmpty;
+                return 0;
         }
         
         #endregion

@@ -59,28 +59,28 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         {
             clsRptHeader oHeader;
             wfIRptInterface.PublicEnums.wfEnumStyles style = 0;
-            wfIRptInterface.PublicEnums.wfEnumStyles style2 = wfIRptInterface.PublicEnums.wfEnumStyles.ST_NORECORDS;
+            wfIRptInterface.PublicEnums.wfEnumStyles style2 = 0;
 
             if (!(dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", "")))
             {
-                style = wfIRptInterface.PublicEnums.wfEnumStyles.ST_RIGHTALIGN;
-                style2 = wfIRptInterface.PublicEnums.wfEnumStyles.ST_RIGHTALIGN;
+                style = 0;
+                style2 = 0;
             }
 
             oHeader = new clsRptHeader();
             oHeader.gAddItem("100", "Artikelnummer", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "");
             oHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "");
-            oHeader.gAddItem("150", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.ST_NORECORDS);
-            oHeader.gAddItem("150", "Bezeichnung(Zusatz)", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.ST_NORECORDS);
-            oHeader.gAddItem("40", "Herstellernr.", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.ST_NORECORDS);
-            oHeader.gAddItem("80", "EAN", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_RIGHT, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.ST_NORECORDS);
-            oHeader.gAddItem("80", "Zolltarifnummer", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "DutyRateNumber", (int)wfIRptInterface.PublicEnums.wfEnumStyles.ST_NORECORDS);
-            oHeader.gAddItem("80", "Ursprungsland", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "OriginCountryDesc", (int)wfIRptInterface.PublicEnums.wfEnumStyles.ST_NORECORDS);
-            oHeader.gAddItem("60", "AGR", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.ST_NORECORDS);
-            oHeader.gAddItem("150", "Artikelgruppe", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.ST_NORECORDS);
-            oHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_RIGHT, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.ST_ROUNDED);
-            oHeader.gAddItem("40", "BME", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.ST_NORECORDS);
-            oHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_RIGHT, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.ST_NONE);
+            oHeader.gAddItem("150", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "", 0);
+            oHeader.gAddItem("150", "Bezeichnung(Zusatz)", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "", 0);
+            oHeader.gAddItem("40", "Herstellernr.", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "", 0);
+            oHeader.gAddItem("80", "EAN", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_RIGHT, "", 0);
+            oHeader.gAddItem("80", "Zolltarifnummer", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "DutyRateNumber", 0);
+            oHeader.gAddItem("80", "Ursprungsland", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "OriginCountryDesc", 0);
+            oHeader.gAddItem("60", "AGR", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "", 0);
+            oHeader.gAddItem("150", "Artikelgruppe", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "", 0);
+            oHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_RIGHT, "", 0);
+            oHeader.gAddItem("40", "BME", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT, "", 0);
+            oHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_RIGHT, "", 0);
             oHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_RIGHT, "", (int)style);
             oHeader.gAddItem("100", "Roherlös %", wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_RIGHT, "", (int)style2);
             ReportingTools.gAddAttributeColumns(oClientInfo, 2000, oHeader, true, "tdProducts.ProductID", ref sAttrFields, ref sAttrTable, ref sAttrGroupFields);

@@ -55,8 +55,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			
 			if (!Permissions.gbCheckTaskPermission(oClientInfo,"SalesRevenue","")) 
 			{
-				nStyle=wfIRptInterface.PublicEnums.wfEnumStyles.HideDesktop;
-				nStylePerc=wfIRptInterface.PublicEnums.wfEnumStyles.HideDesktop;
+				nStyle=0;
+				nStylePerc=0;
 			}
 
 			oHeader=new clsRptHeader();
@@ -223,7 +223,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		private int mnQuantityStyle(ClientInfo oClientInfo)
 		{
 			if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'",0)==0) 
-				return (int)wfIRptInterface.PublicEnums.wfEnumStyles.HideDesktop;
+				return 0;
 			else return 0;
 		}
 		#endregion

@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             int lCustomerID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtCustomer", ""));
             if (lCustomerID != 0)
             {
-                string sCustomerDesc = Main.Entities.gsGetEntityDesc(oClientInfo, "Customers", lCustomerID, Main.PublicEnums.wfEnumEntityDescMode.Code);
+                string sCustomerDesc = Main.Entities.gsGetEntityDesc(oClientInfo, "Customers", lCustomerID);
                 sCaption = StringFunctions.Replace(Main.Dictionary.gsTranslate(oClientInfo, "Umsätze Kunde $1 nach Artikeln "), "$1", sCustomerDesc, true);
             }
             else
@@ -61,10 +61,10 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             bool bShowRevenueCol = DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLText(sParams, "chkShowRevenueCol", ""));
             if (!bShowRevenueCol) nRevenueStyle = RptInterface.PublicEnums.wfEnumStyles.IsHidden;
 
-            if (!Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue",""))
+            if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue",""))
             {
-                nRevenueStyle = RptInterface.PublicEnums.wfEnumStyles.IsPublic;
-                nRevenuePercentStyle = RptInterface.PublicEnums.wfEnumStyles.IsPublic;
+                nRevenueStyle = 0;
+                nRevenuePercentStyle = 0;
             }
 
             oHeader = new RptInterface.clsRptHeader();
@@ -93,7 +93,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
                     for (int lYear = lPeriodFrom; lYear <= lPeriodTo; lYear++)
                     {
-                        oHeader.gAddItem("100", "Menge " + lYear.ToString(), RptInterface.PublicEnums.wfEnumAligns.Right, "", (int)RptInterface.PublicEnums.wfEnumStyles.PrintPageFooter + (int)nQuantityStyle);
+                        oHeader.gAddItem("100", "Menge " + lYear.ToString(), RptInterface.PublicEnums.wfEnumAligns.Right, "", 0 + (int)nQuantityStyle);
                         oHeader.gAddItem("100", "Umsatz " + lYear.ToString(), RptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nTurnoverStyle);
                         oHeader.gAddItem("100", "Roherlös " + lYear.ToString(), RptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nRevenueStyle);
                         oHeader.gAddItem("100", "Roherlös % " + lYear.ToString(), RptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nRevenuePercentStyle);
@@ -113,7 +113,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                             {
                                 string sColumnName = lYearPeriodCompare.ToString();
                                 sColumnName = sColumnName.Substring(0, 4) + "_" + sColumnName.Substring(4, 3);
-                                oHeader.gAddItem("100", "Menge " + sColumnName, RptInterface.PublicEnums.wfEnumAligns.Right, "", (int)RptInterface.PublicEnums.wfEnumStyles.PrintPageFooter + (int)nQuantityStyle);
+                                oHeader.gAddItem("100", "Menge " + sColumnName, RptInterface.PublicEnums.wfEnumAligns.Right, "", 0 + (int)nQuantityStyle);
                                 oHeader.gAddItem("100", "Umsatz " + sColumnName, RptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nTurnoverStyle);
                                 oHeader.gAddItem("100", "Roherlös " + sColumnName, RptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nRevenueStyle);
                                 oHeader.gAddItem("100", "Roherlös % " + sColumnName, RptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nRevenuePercentStyle);
@@ -122,7 +122,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                     }
                     break;
                 default:
-                    oHeader.gAddItem("100", "Menge", RptInterface.PublicEnums.wfEnumAligns.Right, "", (int)RptInterface.PublicEnums.wfEnumStyles.PrintPageFooter + (int)nQuantityStyle);
+                    oHeader.gAddItem("100", "Menge", RptInterface.PublicEnums.wfEnumAligns.Right, "", 0 + (int)nQuantityStyle);
                     oHeader.gAddItem("100", "Umsatz", RptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nTurnoverStyle);
                     oHeader.gAddItem("100", "Roherlös", RptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nRevenueStyle);
                     oHeader.gAddItem("100", "Roherlös %", RptInterface.PublicEnums.wfEnumAligns.Right, "", (int)nRevenuePercentStyle);
@@ -350,7 +350,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             oFooter.gAddItem("", RptInterface.PublicEnums.wfEnumAligns.Right);
             oFooter.gAddItem("", RptInterface.PublicEnums.wfEnumAligns.Right);
 
-            bool bHasRevenuePermission = Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue","");
+            bool bHasRevenuePermission = dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue","");
 
             switch (sPeriodSum)
             {

@@ -35,16 +35,16 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             //permission check
             wfIRptInterface.PublicEnums.wfEnumStyles lStyle = (wfIRptInterface.PublicEnums.wfEnumStyles)0;
             if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-                lStyle = wfIRptInterface.PublicEnums.wfEnumStyles.wfRptStyleStrikeThru;
+                lStyle = 0;
             oRptHeader.gAddItem("100", "Artikelnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft);
             oRptHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft);
-            oRptHeader.gAddItem("120", "Artikelgruppe", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumStyles.wfRptStyleOption1);
+            oRptHeader.gAddItem("120", "Artikelgruppe", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft, "", 0);
             oRptHeader.gAddItem("100", "Variante", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft);
-            oRptHeader.gAddItem("80", "EAN", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumStyles.wfRptStyleOption1);
-            oRptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight, "", wfIRptInterface.PublicEnums.wfEnumStyles.wfRptStyleOption2);
-            oRptHeader.gAddItem("40", "BME", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumStyles.wfRptStyleOption1);
+            oRptHeader.gAddItem("80", "EAN", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft, "", 0);
+            oRptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight, "", 0);
+            oRptHeader.gAddItem("40", "BME", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft, "", 0);
             oRptHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
-            oRptHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight, "", lStyle);
+            oRptHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight, "", (int)lStyle);
             oRptHeader.gbTranslateDescriptions(oClientInfo);
             return oRptHeader;
         }
@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             dorrador.Sys.Data.Recordset rs = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL2);
             while (!rs.EOF)
             {
-                rs.Fields("SumQuantity").Value = dorrador.Sys.Tools.DataTypeFunctions.gsFormatNumber(rs.Fields("SumQuantity").cValue, rs.Fields("BaseDecimals").lValue);
+                rs.get_Fields("SumQuantity").Value = dorrador.Sys.Tools.DataTypeFunctions.gsFormatNumber(rs.get_Fields("SumQuantity").cValue, rs.get_Fields("BaseDecimals").lValue);
 
                 rs.MoveNext();
             }
@@ -93,13 +93,13 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
             oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
             oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
-            oRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rs.Fields("SumQuantity").cValue, "#,##0.00")
+            oRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rs.get_Fields("SumQuantity").cValue, "#,##0.00")
                                 , wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
             oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
-            oRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rs.Fields("SumTurnover").cValue, "#,##0.00")
+            oRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rs.get_Fields("SumTurnover").cValue, "#,##0.00")
                                 , wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
             if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-                oRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rs.Fields("SumRevenue").cValue, "#,##0.00")
+                oRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rs.get_Fields("SumRevenue").cValue, "#,##0.00")
                                 , wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
             return oRptFooter;
         }

@@ -65,7 +65,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
 			sRptCaption = sRptCaption + " (" + gsTranslate(oClientInfo, "in") + " " + sCurr;
 
-			if (bIsNotNullOrEmpty(sCurrRateInfo))
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCurrRateInfo))
 				sRptCaption = sRptCaption + " - " + gsTranslate(oClientInfo, "Kurs") + ": " + sCurrRateInfo;
 
 			sRptCaption = sRptCaption + " )";
@@ -102,8 +102,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
 			if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
             {
-				nTextStyle = wfEnumStyles.wfcRptStylePermColumn;
-				nValueStyle = wfEnumStyles.wfcRptStylePermColumn;
+				nTextStyle = 0;
+				nValueStyle = 0;
             }
 
 			oHeader = new clsRptHeader();
@@ -323,7 +323,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 									" LEFT JOIN tdCustomerGroups cg ON c.CustomerGroup = cg.CustomerGroupName WHERE " + msGetClause(oClientInfo, sParams, false, true) +
 									" GROUP BY c.CustomerID, c.CustomerNumber, a.Matchcode,c.MatchcodeAdd, cg.CustomerGroupDesc, a.Name1, a.Street, a.Country, a.PostalCode, a.City,a.Email, r.RepresentativeNumber, a2.Matchcode,a.AddressNumber, r2.RepresentativeNumber, a3.Matchcode, a.AddressID" + sAttrGroupFields + " ORDER BY " + sOrderBy;
 
-					if (bIsNotNullOrEmpty(gsGetXMLText(sParams, "chkHistoricGroups")))
+					if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(gsGetXMLText(sParams, "chkHistoricGroups")))
 						sQry = Replace(sQry, "tdStatSalesCustomers AS s", "tdStatSalesDetail AS s", true);
 					break;
 				case "1":
@@ -395,7 +395,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 					sQry += sAttrFields;
 					sQry += " FROM (tdAddresses AS a INNER JOIN tdCustomers as c ON a.AddressID=c.AddressID) INNER JOIN (tdStatSalesCustomers AS s FULL OUTER JOIN tdStatSalesCustomers AS b ON (s.CustomerID=b.CustomerID AND s.DivisionNr=b.DivisionNr AND s.SalesPeriod=b.SalesPeriod";
 
-					sQry = gsClauseAnd(sQry, gsBuildClauseFromXML(sComparePeriodClause, sParams)) + ")) ON c.CustomerID=ISNULL(s.CustomerID, b.CustomerID) LEFT JOIN tdRepresentatives r ON c.Representative=r.RepresentativeID  LEFT JOIN tdRepresentatives r2 ON a.AddrRepresentativeID=r2.RepresentativeID  LEFT JOIN tdCustomerGroups cg ON c.CustomerGroup = cg.CustomerGroupName LEFT JOIN tdAddresses a2 ON r.AddressID=a2.AddressID  LEFT JOIN tdAddresses a3 ON r2.AddressID=a3.AddressID " + sAttrTables + " WHERE " + msGetClause(oClientInfo, sParams, true, true) +
+					sQry = dorrador.Sys.Data.Extensions.gsClauseAnd(sQry, gsBuildClauseFromXML(sComparePeriodClause, sParams)) + ")) ON c.CustomerID=ISNULL(s.CustomerID, b.CustomerID) LEFT JOIN tdRepresentatives r ON c.Representative=r.RepresentativeID  LEFT JOIN tdRepresentatives r2 ON a.AddrRepresentativeID=r2.RepresentativeID  LEFT JOIN tdCustomerGroups cg ON c.CustomerGroup = cg.CustomerGroupName LEFT JOIN tdAddresses a2 ON r.AddressID=a2.AddressID  LEFT JOIN tdAddresses a3 ON r2.AddressID=a3.AddressID " + sAttrTables + " WHERE " + msGetClause(oClientInfo, sParams, true, true) +
 								" GROUP BY c.CustomerID, c.CustomerNumber, a.Matchcode,c.MatchcodeAdd, cg.CustomerGroupDesc, a.Name1, a.Street, a.Country, a.PostalCode, a.City,a.Email, r.RepresentativeNumber, a2.Matchcode, r2.RepresentativeNumber, a3.Matchcode, a.AddressNumber, a.AddressID " + sAttrGroupFields + " ORDER BY " + sOrderBy;
 					break;
 			}
@@ -448,7 +448,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 				  "LEFT JOIN tdRepresentatives r2 ON a.AddrRepresentativeID=r2.RepresentativeID  " +
 				  "WHERE " + msGetClause(oClientInfo, sParams, false, false);
 
-			if (bIsNotNullOrEmpty(gsGetXMLText(sParams, "chkHistoricGroups"))) sQry = Replace(sQry, "tdStatSalesCustomers AS s", "tdStatSalesDetail AS s", true);
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(gsGetXMLText(sParams, "chkHistoricGroups"))) sQry = Replace(sQry, "tdStatSalesCustomers AS s", "tdStatSalesDetail AS s", true);
 
 			oRecordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sQry);
 
@@ -462,7 +462,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 				  "LEFT JOIN tdRepresentatives r2 ON a.AddrRepresentativeID=r2.RepresentativeID  " +
 				  "WHERE " + msGetClause(oClientInfo, sParams, true, false);
 
-					if (bIsNotNullOrEmpty(gsGetXMLText(sParams, "chkHistoricGroups"))) sQry = Replace(sQry, "tdStatSalesCustomers AS s", "tdStatSalesDetail AS s", true);
+					if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(gsGetXMLText(sParams, "chkHistoricGroups"))) sQry = Replace(sQry, "tdStatSalesCustomers AS s", "tdStatSalesDetail AS s", true);
 
 					oRecordsetCompare = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sQry);
 					break;
@@ -596,7 +596,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 						" LEFT JOIN tdRepresentatives r2 ON a.AddrRepresentativeID=r2.RepresentativeID " +
 						" INNER JOIN (tdStatSalesCustomers AS s FULL OUTER JOIN tdStatSalesCustomers AS b ON " +
 						"(s.CustomerID=b.CustomerID AND s.DivisionNr=b.DivisionNr AND s.SalesPeriod=b.SalesPeriod ";
-					sQry = gsClauseAnd(sQry, gsBuildClauseFromXML(sComparePeriodClause, sParams)) + ")) " +
+					sQry = dorrador.Sys.Data.Extensions.gsClauseAnd(sQry, gsBuildClauseFromXML(sComparePeriodClause, sParams)) + ")) " +
 					"ON c.CustomerID=ISNULL(s.CustomerID, b.CustomerID) " +
 					"LEFT JOIN tdRepresentatives r ON c.Representative=r.RepresentativeID" +
 					"  WHERE " + msGetClause(oClientInfo, sParams, true, true);
@@ -607,7 +607,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 						 " LEFT JOIN tdRepresentatives r2 ON a.AddrRepresentativeID = r2.RepresentativeID " +
 						" INNER JOIN (tdStatSalesCustomers AS s FULL OUTER JOIN tdBudgetSalesCustomers AS b ON " +
 						"(s.CustomerID=b.CustomerID AND s.DivisionNr=b.DivisionNr AND s.SalesPeriod=b.SalesPeriod ";
-					sQry = gsClauseAnd(sQry, gsBuildClauseFromXML(sComparePeriodClause, sParams)) + ")) " +
+					sQry = dorrador.Sys.Data.Extensions.gsClauseAnd(sQry, gsBuildClauseFromXML(sComparePeriodClause, sParams)) + ")) " +
 							"ON c.CustomerID=ISNULL(s.CustomerID, b.CustomerID) " +
 							"LEFT JOIN tdRepresentatives r ON c.Representative=r.RepresentativeID" +
 							"  WHERE " + msGetClause(oClientInfo, sParams, true, true);
@@ -616,7 +616,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 					break;
 			}
 
-			if (bIsNotNullOrEmpty(gsGetXMLText(sParams, "chkHistoricGroups"))) sQry = Replace(sQry, "tdStatSalesCustomers AS s", "tdStatSalesDetail AS s", true);
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(gsGetXMLText(sParams, "chkHistoricGroups"))) sQry = Replace(sQry, "tdStatSalesCustomers AS s", "tdStatSalesDetail AS s", true);
 
 			oRecordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sQry);
 			lRecordCount = oRecordset.get_Fields(0).lValue;
@@ -646,85 +646,85 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			sClause = Replace(sClause, "tdCustomers.", "c.", true);
 			sClause = Replace(sClause, "tdAddresses.", "a.", true);
 			sXMLClause = "txtCustomerFromExt:CustomerNumber>='$1';txtCustomerToExt:CustomerNumber<='$1'";
-			sClause = gsClauseAnd(sClause, gsBuildClauseFromXML(sXMLClause, sParams));
+			sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, gsBuildClauseFromXML(sXMLClause, sParams));
 
 			string sRepresentativeFrom = gsGetXMLText(sParams, "txtRepresentativeFromExt", "");
 			string sRepresentativeTo = gsGetXMLText(sParams, "txtRepresentativeToExt", "");
-			if (sRepresentativeFrom == sRepresentativeTo && bIsNotNullOrEmpty(sRepresentativeFrom))
+			if (sRepresentativeFrom == sRepresentativeTo && dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sRepresentativeFrom))
 			{
 				int lRepresentativeID = DataMethods.glGetDBValue(oClientInfo, "RepresentativeID", "tdRepresentatives",
-										  $"RepresentativeNumber={gs2Sql(sRepresentativeFrom)}");
-				sClause = gsClauseAnd(sClause, $"r.RepresentativeID={lRepresentativeID}");
+										  $"RepresentativeNumber={dorrador.Sys.Data.Extensions.gs2Sql(sRepresentativeFrom)}");
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, $"r.RepresentativeID={lRepresentativeID}");
 			}
 			else
 			{
 				sXMLClause = "txtRepresentativeFromExt:r.RepresentativeNumber>='$1';txtRepresentativeToExt:r.RepresentativeNumber<='$1'";
-				sClause = gsClauseAnd(sClause, gsBuildClauseFromXML(sXMLClause, sParams));
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, gsBuildClauseFromXML(sXMLClause, sParams));
 			}
 
 			sRepresentativeFrom = gsGetXMLText(sParams, "txtAddrRepresentativeFromExt", "");
 			sRepresentativeTo = gsGetXMLText(sParams, "txtAddrRepresentativeToExt", "");
-			if (sRepresentativeFrom == sRepresentativeTo && bIsNotNullOrEmpty(sRepresentativeFrom))
+			if (sRepresentativeFrom == sRepresentativeTo && dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sRepresentativeFrom))
 			{
 				int lRepresentativeID = DataMethods.glGetDBValue(oClientInfo, "RepresentativeID", "tdRepresentatives",
-																	$"RepresentativeNumber={gs2Sql(sRepresentativeFrom)}");
-				sClause = gsClauseAnd(sClause, $"r2.RepresentativeID={lRepresentativeID}");
+																	$"RepresentativeNumber={dorrador.Sys.Data.Extensions.gs2Sql(sRepresentativeFrom)}");
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, $"r2.RepresentativeID={lRepresentativeID}");
 			}
 			else
 			{
 				sXMLClause = "txtAddrRepresentativeFromExt:r2.RepresentativeNumber>='$1';txtAddrRepresentativeToExt:r2.RepresentativeNumber<='$1'";
-				sClause = gsClauseAnd(sClause, gsBuildClauseFromXML(sXMLClause, sParams));
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, gsBuildClauseFromXML(sXMLClause, sParams));
 			}
 
 			sClauseAdd = "";
 
 			sCustomerGroupTree = gsGetXMLText(sParams, "cboCustomerGroup");
-			if (bIsNotNullOrEmpty(sCustomerGroupTree))
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCustomerGroupTree))
 			{
-				if (bIsNullOrEmpty(gsGetXMLText(sParams, "chkSubGroups")))
-					sClauseAdd = $"CustomerGroup={gs2Sql(sCustomerGroupTree)}";
+				if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(gsGetXMLText(sParams, "chkSubGroups")))
+					sClauseAdd = $"CustomerGroup={dorrador.Sys.Data.Extensions.gs2Sql(sCustomerGroupTree)}";
 				else
 				{
-					sCode = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", $"CustomerGroupName={gs2Sql(sCustomerGroupTree)}");
+					sCode = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", $"CustomerGroupName={dorrador.Sys.Data.Extensions.gs2Sql(sCustomerGroupTree)}");
 
-					if (bIsNotNullOrEmpty(sCode))
-						sClauseAdd = $"CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE {gs2Sql(sCode + "%")})";
+					if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCode))
+						sClauseAdd = $"CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE {dorrador.Sys.Data.Extensions.gs2Sql(sCode + "%")})";
 					else
-						sClauseAdd = $"CustomerGroup={gs2Sql(sCustomerGroupTree)}";
+						sClauseAdd = $"CustomerGroup={dorrador.Sys.Data.Extensions.gs2Sql(sCustomerGroupTree)}";
 				}
 			}
 
-			if (bHistoricGroups && !bBudgetOnly && !bComparePeriods) sClause = gsClauseAnd(sClause, "s.CombinationsMark in (0,1)");
+			if (bHistoricGroups && !bBudgetOnly && !bComparePeriods) sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "s.CombinationsMark in (0,1)");
 
-			if (bIsNotNullOrEmpty(sClauseAdd))
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sClauseAdd))
 			{
 				string sTablePrefix = "c.";
 				if (!bBudgetOnly & bHistoricGroups && !bComparePeriods) sTablePrefix = "s.";
 				if (bComparePeriods & bBody) sClauseAdd = $"({sTablePrefix}{sClauseAdd} OR c.{sClauseAdd})"; else sClauseAdd = $"{sTablePrefix}{sClauseAdd}";
-				sClause = gsClauseAnd(sClause, sClauseAdd);
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, sClauseAdd);
 			}
 
 			if (bComparePeriods & bBody)
 			{
 				sXMLClause = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1";
 				sClauseAdd = gsBuildClauseFromXML(sXMLClause, sParams);
-				sClause = gsClauseAnd(sClause, $"(({sClauseAdd}) OR s.SalesPeriod IS NULL)", bIsNotNullOrEmpty(sClauseAdd));
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, $"(({sClauseAdd}) OR s.SalesPeriod IS NULL)", dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sClauseAdd));
 				sXMLClause = "cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
 				sClauseAdd = gsBuildClauseFromXML(sXMLClause, sParams);
-				sClause = gsClauseAnd(sClause, $"(({sClauseAdd}) OR b.SalesPeriod IS NULL)", bIsNotNullOrEmpty(sClauseAdd));
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, $"(({sClauseAdd}) OR b.SalesPeriod IS NULL)", dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sClauseAdd));
 
-				if (bIsNullOrEmpty(gsGetXMLText(sParams, "chkAllDivisions")))
+				if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(gsGetXMLText(sParams, "chkAllDivisions")))
 				{
-					sClause = gsClauseAnd(sClause, "(s.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr +
+					sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "(s.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr +
 																" OR s.DivisionNr IS NULL)");
-					sClause = gsClauseAnd(sClause, "(b.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr +
+					sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "(b.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr +
 																" OR b.DivisionNr IS NULL)");
 				}
 			}
 			else
 			{
-				sClause = gsClauseAnd(sClause, "(s.CustomerID=c.CustomerID AND c.AddressID=a.AddressID)");
-				sClause = gsClauseAnd(sClause, gsBuildClauseFromXML(
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "(s.CustomerID=c.CustomerID AND c.AddressID=a.AddressID)");
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, gsBuildClauseFromXML(
 									 bComparePeriods ?
 										"cboComparePeriodFrom:SalesPeriod>=$1;" +
 										"cboComparePeriodTo:SalesPeriod<=$1"
@@ -734,28 +734,28 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
 									, sParams));
 
-				if (bIsNullOrEmpty(gsGetXMLText(sParams, "chkAllDivisions")))
-					sClause = gsClauseAnd(sClause, "s.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr);
+				if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(gsGetXMLText(sParams, "chkAllDivisions")))
+					sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "s.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr);
 			}
 
 			sClauseAdd = gsGetXMLText(sParams, "AttributeClause");
 
 			sClauseAdd = Replace(sClauseAdd, "tdCustomers.", "c.", true);
 
-			sClause = gsClauseAnd(sClause, sClauseAdd);
+			sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, sClauseAdd);
 
 			string sPermClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Customers");
-			if (bIsNotNullOrEmpty(sPermClause))
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sPermClause))
 			{
 				sPermClause = Replace(sPermClause, "tdCustomers.", "c.", false);
-				sClause = gsClauseAnd(sClause, sPermClause);
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, sPermClause);
 			}
 
 			sPermClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses");
-			if (bIsNotNullOrEmpty(sPermClause))
+			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sPermClause))
 			{
 				sPermClause = Replace(sPermClause, "tdAddresses.", "a.", false);
-				sClause = gsClauseAnd(sClause, sPermClause);
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, sPermClause);
 			}
 
 			DynamicObject oTag;
@@ -819,7 +819,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		private int mnQuantityStyle(ClientInfo oClientInfo)
 		{
 			if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'") == 0)
-				return (int)wfEnumStyles.wfcRptStylePermColumn;
+				return 0;
 			return 1024;
 		}
 	}

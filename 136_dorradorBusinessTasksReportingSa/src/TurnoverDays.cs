@@ -152,7 +152,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             // Parameter aus dem xml lesen
             sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
             sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
-            lPageSize = Settings.glGetPageSize(oClientInfo);
+            lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             sCurrency = msGetCurrencyMultiplier(oClientInfo, sParams);
             bDescending = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "0") != "0";
             // Only the ORDER BY changes direction; the running totals are still computed oldest
@@ -321,7 +321,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         /// </summary>
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // The page count counts distinct dates, which matches one row per date in the
             // ungrouped query.
             int lCount = DataMethods.glGetDBCount(oClientInfo,"tdStatSalesDetail", msGetClause(oClientInfo, sParams), "DISTINCT(SalesDate)");

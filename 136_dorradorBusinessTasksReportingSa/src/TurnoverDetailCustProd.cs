@@ -75,24 +75,24 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             if (Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", "") == false)
                 sHideProfitStyle = wfEnumStyles.wfcRptHeaderHidden;
             else
-                sHideProfitStyle = wfEnumStyles.wfcRptHeaderNone;
+                sHideProfitStyle = 0;
 
             // Kopfzeile Report
             oHeader = new clsRptHeader();
 
             oHeader.gAddItem("100", "Kundennummer", wfEnumAligns.wfcRptHeaderAlignLeft, "", 0);                //1
             oHeader.gAddItem("220", "Kunde-Kurzbezeichnung", wfEnumAligns.wfcRptHeaderAlignLeft, "", 0);     //2
-            oHeader.gAddItem("80", "Land-Kurzbez.", wfEnumAligns.wfcRptHeaderAlignLeft, "", (int)wfEnumStyles.wfcRptHeaderClearFlag);     //3
-            oHeader.gAddItem("80", "Land", wfEnumAligns.wfcRptHeaderAlignLeft, "", (int)wfEnumStyles.wfcRptHeaderClearFlag);              //13
+            oHeader.gAddItem("80", "Land-Kurzbez.", wfEnumAligns.wfcRptHeaderAlignLeft, "", 0);     //3
+            oHeader.gAddItem("80", "Land", wfEnumAligns.wfcRptHeaderAlignLeft, "", 0);              //13
             oHeader.gAddItem("100", "Artikelnummer", wfEnumAligns.wfcRptHeaderAlignLeft, "", 0);             //4
             oHeader.gAddItem("*", "Artikel-Kurzbezeichnung", wfEnumAligns.wfcRptHeaderAlignLeft, "", 0);     //5
-            oHeader.gAddItem("150", "Aritkel-Bezeichnung", wfEnumAligns.wfcRptHeaderAlignLeft, "", (int)wfEnumStyles.wfcRptHeaderClearFlag); //14
-            oHeader.gAddItem("150", "Artikel-Bezeichnung(Zusatz)", wfEnumAligns.wfcRptHeaderAlignLeft, "", (int)wfEnumStyles.wfcRptHeaderClearFlag);    //15
-            oHeader.gAddItem("40", "Herstellernr.", wfEnumAligns.wfcRptHeaderAlignLeft, "", (int)wfEnumStyles.wfcRptHeaderClearFlag);               //10
-            oHeader.gAddItem("80", "EAN", wfEnumAligns.wfcRptHeaderAlignCenter, "", (int)wfEnumStyles.wfcRptHeaderClearFlag);           //11
-            oHeader.gAddItem("80", "Zolltarifnummer", wfEnumAligns.wfcRptHeaderAlignCenter, "", (int)wfEnumStyles.wfcRptHeaderClearFlag);     //12
-            oHeader.gAddItem("100", "Menge", wfEnumAligns.wfcRptHeaderAlignCenter, "", (int)wfEnumStyles.wfcRptHeaderSum);              //6
-            oHeader.gAddItem("40", "BME", wfEnumAligns.wfcRptHeaderAlignLeft, "", (int)wfEnumStyles.wfcRptHeaderClearFlag);             //7
+            oHeader.gAddItem("150", "Aritkel-Bezeichnung", wfEnumAligns.wfcRptHeaderAlignLeft, "", 0); //14
+            oHeader.gAddItem("150", "Artikel-Bezeichnung(Zusatz)", wfEnumAligns.wfcRptHeaderAlignLeft, "", 0);    //15
+            oHeader.gAddItem("40", "Herstellernr.", wfEnumAligns.wfcRptHeaderAlignLeft, "", 0);               //10
+            oHeader.gAddItem("80", "EAN", wfEnumAligns.wfcRptHeaderAlignCenter, "", 0);           //11
+            oHeader.gAddItem("80", "Zolltarifnummer", wfEnumAligns.wfcRptHeaderAlignCenter, "", 0);     //12
+            oHeader.gAddItem("100", "Menge", wfEnumAligns.wfcRptHeaderAlignCenter, "", 0);              //6
+            oHeader.gAddItem("40", "BME", wfEnumAligns.wfcRptHeaderAlignLeft, "", 0);             //7
             oHeader.gAddItem("100", "Umsatz", wfEnumAligns.wfcRptHeaderAlignCenter, "", 0);            //8
             oHeader.gAddItem("100", "Roherlös", wfEnumAligns.wfcRptHeaderAlignCenter, "", (int)sHideProfitStyle); //9
 

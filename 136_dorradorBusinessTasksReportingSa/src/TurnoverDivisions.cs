@@ -65,7 +65,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         {
             clsRptHeader oRptHeader;
             bool bCompareAmount;
-            wfIRptInterface.PublicEnums.wfEnumStyles nNegativeStyle = wfIRptInterface.PublicEnums.wfEnumStyles.EntriesNegative;
+            wfIRptInterface.PublicEnums.wfEnumStyles nNegativeStyle = 0;
 
             bCompareAmount = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
             if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
@@ -431,7 +431,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             if (Sys.Data.DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == 0)
                 return (int)wfIRptInterface.PublicEnums.wfEnumStyles.Invisible;
             else
-                return (int)wfIRptInterface.PublicEnums.wfEnumStyles.EntriesNegative;
+                return 0;
         }
     }
 }

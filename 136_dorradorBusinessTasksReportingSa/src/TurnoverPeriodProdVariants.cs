@@ -1,4 +1,6 @@
 #pragma warning disable 1591
+using dorrador.Sys.Data;
+using dorrador.Sys.Tools;
 
 namespace dorrador.BusinessTasks.Reporting.SalesStat
 {
@@ -88,7 +90,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
 			// Hide Report Column "Revenue" if no Permission
 			if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue",""))
-				nRevMngType = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.txtReportPrivate;
+				nRevMngType = 0;
 
 			// Column count and order here must match the body query fields and the footer items,
 			// or the values shift under the wrong headings.
@@ -139,7 +141,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			dorrador.Sys.Data.Recordset rstData;
 			// The page size must match the one used in glGetRptPageCount so the page numbers
 			// agree.
-			int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo);
+			int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			// get parameters
 			string sCompareMode = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
@@ -170,9 +172,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			switch (sCompareValues)
 			{
 				case "0":
-					sSql = sSql.Replace("$QuantityCompare$", string.Empty, true);
-					sSql = sSql.Replace("$TurnoverCompare$", string.Empty, true);
-					sSql = sSql.Replace("$RevenueCompare$", string.Empty, true);
+					sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$QuantityCompare$", string.Empty, true);
+					sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$TurnoverCompare$", string.Empty, true);
+					sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$RevenueCompare$", string.Empty, true);
 					break;
 
 				// Each compare subquery reads the same SalesPeriod as v1 but with the
@@ -194,24 +196,24 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 					switch (sCompareMode)
 					{
 						case "0":
-							sSqlCompareT = sSqlCompareT.Replace("$Compare$", string.Empty, true);
-							sSqlCompareR = sSqlCompareR.Replace("$Compare$", string.Empty, true);
-							sSqlCompare = sSqlCompare.Replace("$Compare$", string.Empty, true);
+							sSqlCompareT = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompareT, "$Compare$", string.Empty, true);
+							sSqlCompareR = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompareR, "$Compare$", string.Empty, true);
+							sSqlCompare = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompare, "$Compare$", string.Empty, true);
 							break;
 
 						case "1":
 						case "2":
-							sSqlCompare = sSqlCompare.Replace("$Compare$", "'' As QuantityCompare,", true);
-							sSqlCompareT = sSqlCompareT.Replace("$Compare$", "'' As TurnoverCompare,", true);
+							sSqlCompare = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompare, "$Compare$", "'' As QuantityCompare,", true);
+							sSqlCompareT = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompareT, "$Compare$", "'' As TurnoverCompare,", true);
 							// The comma sits before this placeholder because SumRevenueCompare is
 							// the last field and the placeholder follows it.
-							sSqlCompareR = sSqlCompareR.Replace("$Compare$", ",'' As RevenueCompare", true);
+							sSqlCompareR = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompareR, "$Compare$", ",'' As RevenueCompare", true);
 							break;
 					}
 
-					sSql = sSql.Replace("$QuantityCompare$", sSqlCompare, true);
-					sSql = sSql.Replace("$TurnoverCompare$", sSqlCompareT, true);
-					sSql = sSql.Replace("$RevenueCompare$", sSqlCompareR, true);
+					sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$QuantityCompare$", sSqlCompare, true);
+					sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$TurnoverCompare$", sSqlCompareT, true);
+					sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$RevenueCompare$", sSqlCompareR, true);
 					break;
 			}
 
@@ -220,7 +222,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			// nothing.
 			while (!rstData.EOF)
 			{
-				if (rstData.Fields.bItemExists("QuantityCompare"))
+				if (rstData.Fields.get_bItemExists("QuantityCompare"))
 				{
 					// Each compare value is written back into the recordset as formatted text.
 					rstData["QuantityCompare"].Value = dorrador.Sys.Tools.StringFunctions.Format(mcCompare(rstData["Quantity"].cValue, rstData["SumQuantityCompare"].cValue, sCompareMode), "#,##0.00"); ;
@@ -254,7 +256,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			switch (sCompareValues)
 			{
 				case "0":
-					sSql = sSql.Replace("$Compare$", string.Empty, true);
+					sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$Compare$", string.Empty, true);
 					break;
 
 				case "1":
@@ -269,19 +271,19 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 					switch (sCompareMode)
 					{
 						case "0":
-							sSqlCompare = sSqlCompare.Replace("$QuantityCompare$", string.Empty, true);
-							sSqlCompareT = sSqlCompareT.Replace("$TurnoverCompare$", string.Empty, true);
-							sSqlCompareR = sSqlCompareR.Replace("$RevenueCompare$", string.Empty, true);
+							sSqlCompare = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompare, "$QuantityCompare$", string.Empty, true);
+							sSqlCompareT = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompareT, "$TurnoverCompare$", string.Empty, true);
+							sSqlCompareR = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompareR, "$RevenueCompare$", string.Empty, true);
 							break;
 
 						case "1":
 						case "2":
-							sSqlCompare = sSqlCompare.Replace("$QuantityCompare$", "'' As QuantityCompare,", true);
-							sSqlCompareT = sSqlCompareT.Replace("$TurnoverCompare$", "'' As TurnoverCompare,", true);
-							sSqlCompareR = sSqlCompareR.Replace("$RevenueCompare$", ",'' As RevenueCompare", true);
+							sSqlCompare = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompare, "$QuantityCompare$", "'' As QuantityCompare,", true);
+							sSqlCompareT = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompareT, "$TurnoverCompare$", "'' As TurnoverCompare,", true);
+							sSqlCompareR = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompareR, "$RevenueCompare$", ",'' As RevenueCompare", true);
 							break;
 					}
-					sSql = sSql.Replace("$Compare$", sSqlCompare + sSqlCompareT + sSqlCompareR, true);
+					sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$Compare$", sSqlCompare + sSqlCompareT + sSqlCompareR, true);
 					break;
 			}
 
@@ -327,7 +329,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		/// </summary>
 		public int glGetRptPageCount(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo);
+			int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			dorrador.Sys.Data.Recordset rstData = null;
 			int lRetCount = 0;
 			int lCompYear = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboYear", "").glCInt();
@@ -372,7 +374,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			switch (sCompareValues)
 			{
 				case "0":
-					sSql = sSql.Replace("$Compare$", string.Empty, true);
+					sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$Compare$", string.Empty, true);
 					break;
 
 				case "1":
@@ -388,19 +390,19 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 					switch (sCompareMode)
 					{
 						case "0":
-							sSqlCompare = sSqlCompare.Replace("$QuantityCompare$", string.Empty, true);
-							sSqlCompareT = sSqlCompareT.Replace("$TurnoverCompare$", string.Empty, true);
-							sSqlCompareR = sSqlCompareR.Replace("$RevenueCompare$", string.Empty, true);
+							sSqlCompare = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompare, "$QuantityCompare$", string.Empty, true);
+							sSqlCompareT = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompareT, "$TurnoverCompare$", string.Empty, true);
+							sSqlCompareR = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompareR, "$RevenueCompare$", string.Empty, true);
 							break;
 
 						case "1":
 						case "2":
-							sSqlCompare = sSqlCompare.Replace("$QuantityCompare$", "'' As QuantityCompare,", true);
-							sSqlCompareT = sSqlCompareT.Replace("$TurnoverCompare$", "'' As TurnoverCompare,", true);
-							sSqlCompareR = sSqlCompareR.Replace("$RevenueCompare$", ",'' As RevenueCompare", true);
+							sSqlCompare = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompare, "$QuantityCompare$", "'' As QuantityCompare,", true);
+							sSqlCompareT = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompareT, "$TurnoverCompare$", "'' As TurnoverCompare,", true);
+							sSqlCompareR = dorrador.Sys.Tools.StringFunctions.Replace(sSqlCompareR, "$RevenueCompare$", ",'' As RevenueCompare", true);
 							break;
 					}
-					sSql = sSql.Replace("$Compare$", sSqlCompare + sSqlCompareT + sSqlCompareR, true);
+					sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$Compare$", sSqlCompare + sSqlCompareT + sSqlCompareR, true);
 					break;
 			}
 

@@ -1,4 +1,6 @@
 #pragma warning disable 1591
+using dorrador.Sys.Data;
+using dorrador.Sys.Tools;
 
 namespace dorrador.BusinessTasks.Reporting.SalesStat
 {
@@ -62,18 +64,18 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			{
 				// The permission clause refers to tdProducts, so it is rewritten to the alias p
 				// that every query here joins.
-				sClauseSR = sClauseSR.Replace("tdProducts.", "p.", true);
+				sClauseSR = dorrador.Sys.Tools.StringFunctions.Replace(sClauseSR, "tdProducts.", "p.", true);
 				sClause = sClause.gsClauseAnd(sClauseSR);
 			}
 
 			dorrador.Sys.Tools.DynamicObject oParams = new dorrador.Sys.Tools.DynamicObject();
-			oParams.Prop["Params"] = sParams;
-			oParams.Prop["Clause"] = sClause;
+			oParams.set_Prop("Params", sParams);
+			oParams.set_Prop("Clause", sClause);
 
 			// Bedingung extern aus beliebigem Report überschreiben
 			dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "ReportClause", dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", ""), "", oParams);
 
-			sClause = oParams.Prop["Clause"].sCastToString();
+			sClause = oParams.get_sProp("Clause");
 
 			return sClause;
 		}

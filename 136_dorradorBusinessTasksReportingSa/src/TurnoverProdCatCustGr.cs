@@ -47,7 +47,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		public dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader goGetRptHeader(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams)
 		{
 			dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader functionReturnValue = null;
-			dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles lRevenueStyle = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.wcFormatAutomatic;
+			dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles lRevenueStyle = 0;
 			dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader oRptHeader = null;
 			if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
 			{

@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			wfIRptInterface.PublicEnums.wfEnumStyles nStyle=0;
 			
 			if (!Permissions.gbCheckTaskPermission(oClientInfo,"SalesRevenue","")) 
-				nStyle=wfIRptInterface.PublicEnums.wfEnumStyles.HideDesktop;
+				nStyle=0;
 
 			oHeader=new clsRptHeader();
 			oHeader.gAddItem("100","Kundennummer",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",0);
@@ -71,7 +71,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			oHeader.gAddItem("50","PLZ",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",(int)wfIRptInterface.PublicEnums.wfEnumStyles.HideColumn);
 			oHeader.gAddItem("100","Ort",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",(int)wfIRptInterface.PublicEnums.wfEnumStyles.HideColumn);
 			oHeader.gAddItem("150","Kunden-Vertreter",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",(int)wfIRptInterface.PublicEnums.wfEnumStyles.HideColumn);
-			oHeader.gAddItem("100","Menge",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"",(int)wfIRptInterface.PublicEnums.wfEnumStyles.NoSummaries);
+			oHeader.gAddItem("100","Menge",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"",0);
 			oHeader.gAddItem("100","Umsatz",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"",0);
 			oHeader.gAddItem("100","Roherlös",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"",(int)nStyle);
 			oHeader.gAddItem("100","Roherlös %",wfIRptInterface.PublicEnums.wfEnumAligns.Right,"", (int)nStyle|(int)wfIRptInterface.PublicEnums.wfEnumStyles.HideColumn);

@@ -64,7 +64,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             oRptKopf.gAddItem("100", "Kundengruppe", wfPub.wfEnumAligns.ciLeft);
             oRptKopf.gAddItem("*", "Bezeichnung");
-            oRptKopf.gAddItem("100", "Menge", wfPub.wfEnumAligns.ciRight, "", (int)wfPub.wfEnumStyles.ciNumberCell);
+            oRptKopf.gAddItem("100", "Menge", wfPub.wfEnumAligns.ciRight, "", 0);
             oRptKopf.gAddItem("100", "Umsatz", wfPub.wfEnumAligns.ciRight);
 
             oRptKopf.gAddItem("100", "Roherlös", wfPub.wfEnumAligns.ciRight, "", (int)nStyle);

@@ -56,14 +56,14 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		{
 			wfIRptInterface.clsRptHeader oHeader;
 			bool bCompareMode;
-			wfIRptInterface.PublicEnums.wfEnumStyles mnTurnoverStyle = wfIRptInterface.PublicEnums.wfEnumStyles.weDefault;
-			wfIRptInterface.PublicEnums.wfEnumStyles mnRevenueStyle = wfIRptInterface.PublicEnums.wfEnumStyles.weRev;
+			wfIRptInterface.PublicEnums.wfEnumStyles mnTurnoverStyle = 0;
+			wfIRptInterface.PublicEnums.wfEnumStyles mnRevenueStyle = 0;
 
 			bCompareMode = Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
 			if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", "") == false)
 			{
-				mnTurnoverStyle = wfIRptInterface.PublicEnums.wfEnumStyles.weCompare;
-				mnRevenueStyle = wfIRptInterface.PublicEnums.wfEnumStyles.weCompare;
+				mnTurnoverStyle = 0;
+				mnRevenueStyle = 0;
 			}
 
 			oHeader = new wfIRptInterface.clsRptHeader();

@@ -82,7 +82,7 @@ public class TurnoverProdPer : IRptInterface
 	{
 		clsRptHeader oObjR;
 		bool bShowDeviation;
-		wfIRptInterface.PublicEnums.wfEnumStyles nStyleRevenue = wfIRptInterface.PublicEnums.wfEnumStyles.cfmStRight;
+		wfIRptInterface.PublicEnums.wfEnumStyles nStyleRevenue = 0;
 
 		// The "%" columns are only added when cboCompareMode is not "0". The body adds its Comp
 		// fields under the same condition.
@@ -100,16 +100,16 @@ public class TurnoverProdPer : IRptInterface
 				// to fit the extra columns.
 				oObjR.gAddItem("100", "Periode", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignLeft);
 				oObjR.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignLeft);
-				oObjR.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", wfIRptInterface.PublicEnums.wfEnumStyles.cfmStRightQuantity);
+				oObjR.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", 0);
 				oObjR.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
-				oObjR.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight,"", nStyleRevenue);
+				oObjR.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight,"", (int)nStyleRevenue);
 				break;
 
 			case "1":
 				oObjR.gAddItem("70", "Periode", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignLeft);
 				oObjR.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignLeft);
-				oObjR.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", wfIRptInterface.PublicEnums.wfEnumStyles.cfmStRightQuantity);
-				oObjR.gAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", wfIRptInterface.PublicEnums.wfEnumStyles.cfmStRightQuantity);
+				oObjR.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", 0);
+				oObjR.gAddItem("70", "Vergl.Menge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", 0);
 				if (bShowDeviation)
 					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 
@@ -118,18 +118,18 @@ public class TurnoverProdPer : IRptInterface
 				if (bShowDeviation)
 					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 
-				oObjR.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
-				oObjR.gAddItem("70", "Vergl.Erlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
+				oObjR.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", (int)nStyleRevenue);
+				oObjR.gAddItem("70", "Vergl.Erlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", (int)nStyleRevenue);
 				if (bShowDeviation)
-					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
+					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", (int)nStyleRevenue);
 
 				break;
 
 			case "2":
 				oObjR.gAddItem("70", "Periode", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignLeft);
 				oObjR.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignLeft);
-				oObjR.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", wfIRptInterface.PublicEnums.wfEnumStyles.cfmStRightQuantity);
-				oObjR.gAddItem("70", "Planmenge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", wfIRptInterface.PublicEnums.wfEnumStyles.cfmStRightQuantity);
+				oObjR.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", 0);
+				oObjR.gAddItem("70", "Planmenge", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", 0);
 				if (bShowDeviation)
 					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 
@@ -138,10 +138,10 @@ public class TurnoverProdPer : IRptInterface
 				if (bShowDeviation)
 					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight);
 
-				oObjR.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
-				oObjR.gAddItem("70", "Planerlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
+				oObjR.gAddItem("70", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", (int)nStyleRevenue);
+				oObjR.gAddItem("70", "Planerlös", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", (int)nStyleRevenue);
 				if (bShowDeviation)
-					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", nStyleRevenue);
+					oObjR.gAddItem("60", "%", wfIRptInterface.PublicEnums.wfEnumAligns.cfmAlignRight, "", (int)nStyleRevenue);
 				break;
 		}
 
@@ -213,7 +213,7 @@ public class TurnoverProdPer : IRptInterface
 			// into the one the call returned.
 			if (lPage == -1)
 			{
-				rsCopy = rs.grsCopyRecordset();
+				rsCopy = dorrador.Sys.Data.DataTools.grsCopyRecordset(rs);
 				rs = null;
 				rs = rsCopy;
 			}

@@ -39,12 +39,12 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             //permission check
             wfIRptInterface.PublicEnums.wfEnumStyles lStyle = (wfIRptInterface.PublicEnums.wfEnumStyles)0;
             if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-                lStyle = wfIRptInterface.PublicEnums.wfEnumStyles.wfRptStyleStrikeThru;
+                lStyle = 0;
             oRptHeader.gAddItem("100", "Kundengruppe", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft);
             oRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft);
             oRptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
             oRptHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
-            oRptHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight, "", lStyle);
+            oRptHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight, "", (int)lStyle);
             oRptHeader.gbTranslateDescriptions(oClientInfo);
             return oRptHeader;
         }
@@ -79,10 +79,10 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             //footer text
             oRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
             oRptFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
-            oRptFooter.gAddItem(rs.Fields("SumQuantity").cValue.ToString("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
-            oRptFooter.gAddItem(rs.Fields("SumTurnover").cValue.ToString("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
+            oRptFooter.gAddItem(rs.get_Fields("SumQuantity").cValue.ToString("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
+            oRptFooter.gAddItem(rs.get_Fields("SumTurnover").cValue.ToString("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
             if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-                oRptFooter.gAddItem(rs.Fields("SumRevenue").cValue.ToString("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
+                oRptFooter.gAddItem(rs.get_Fields("SumRevenue").cValue.ToString("#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
 
             return oRptFooter;
         }

@@ -80,7 +80,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             // SalesRevenue permission. The footer drops those cells instead, so the two must stay
             // in step with each other.
             wfEnumStyles nStyle = (wfEnumStyles)0;
-            if (!Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
+            if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
             {
                 nStyle = (wfEnumStyles)8;
             }
@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         {
             Recordset oRecordsetBody;
 
-            int lPageSize = Settings.glGetPageSize(oClientInfo).glCInt();
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting).glCInt();
             string sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
             string sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
             string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
@@ -135,9 +135,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             switch (sCompareValues)
             {
                 case "0":
-                    sSQL = sSQL.Replace("$QuantityCompare$", string.Empty, true);
-                    sSQL = sSQL.Replace("$TurnoverCompare$", string.Empty, true);
-                    sSQL = sSQL.Replace("$RevenueCompare$", string.Empty, true);
+                    sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "$QuantityCompare$", string.Empty, true);
+                    sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "$TurnoverCompare$", string.Empty, true);
+                    sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "$RevenueCompare$", string.Empty, true);
                     break;
                 case "1":
                     // Periods are encoded as year*1000 plus a period number, so subtracting 1000
@@ -155,23 +155,23 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                     switch (sCompareMode)
                     {
                         case "0":
-                            sCompareClauseProduct = sCompareClauseProduct.Replace("$Compare$", string.Empty, true);
-                            sCompareClauseTurnover = sCompareClauseTurnover.Replace("$Compare$", string.Empty, true);
-                            sCompareClauseRevenue = sCompareClauseRevenue.Replace("$Compare$", string.Empty, true);
+                            sCompareClauseProduct = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClauseProduct, "$Compare$", string.Empty, true);
+                            sCompareClauseTurnover = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClauseTurnover, "$Compare$", string.Empty, true);
+                            sCompareClauseRevenue = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClauseRevenue, "$Compare$", string.Empty, true);
                             break;
                         case "1":
                         case "2":
                             // The empty-string columns only reserve a slot in the recordset. The
                             // loop after the query fills them with the percentage, and the header
                             // adds its "%" columns only in these modes.
-                            sCompareClauseProduct = sCompareClauseProduct.Replace("$Compare$", "'' As QuantityCompare,", true);
-                            sCompareClauseTurnover = sCompareClauseTurnover.Replace("$Compare$", "'' As TurnoverCompare,", true);
-                            sCompareClauseRevenue = sCompareClauseRevenue.Replace("$Compare$", ",'' As RevenueCompare", true);
+                            sCompareClauseProduct = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClauseProduct, "$Compare$", "'' As QuantityCompare,", true);
+                            sCompareClauseTurnover = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClauseTurnover, "$Compare$", "'' As TurnoverCompare,", true);
+                            sCompareClauseRevenue = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClauseRevenue, "$Compare$", ",'' As RevenueCompare", true);
                             break;
                     }
-                    sSQL = sSQL.Replace("$QuantityCompare$", sCompareClauseProduct, true);
-                    sSQL = sSQL.Replace("$TurnoverCompare$", sCompareClauseTurnover, true);
-                    sSQL = sSQL.Replace("$RevenueCompare$", sCompareClauseRevenue, true);
+                    sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "$QuantityCompare$", sCompareClauseProduct, true);
+                    sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "$TurnoverCompare$", sCompareClauseTurnover, true);
+                    sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "$RevenueCompare$", sCompareClauseRevenue, true);
                     break;
             }
 
@@ -212,7 +212,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             switch (sCompareValues)
             {
                 case "0":
-                    sSQL = sSQL.Replace("$Compare$", string.Empty, true);
+                    sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "$Compare$", string.Empty, true);
                     break;
                 case "1":
                     // Here the subqueries are not correlated with a period. They sum the entire
@@ -221,18 +221,18 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                     switch (sCompareMode)
                     {
                         case "0":
-                            sCompareClause = sCompareClause.Replace("$QuantityCompare$", string.Empty, true);
-                            sCompareClause = sCompareClause.Replace("$TurnoverCompare$", string.Empty, true);
-                            sCompareClause = sCompareClause.Replace("$RevenueCompare$", string.Empty, true);
+                            sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$QuantityCompare$", string.Empty, true);
+                            sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$TurnoverCompare$", string.Empty, true);
+                            sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$RevenueCompare$", string.Empty, true);
                             break;
                         case "1":
                         case "2":
-                            sCompareClause = sCompareClause.Replace("$QuantityCompare$", "'' As QuantityCompare,", true);
-                            sCompareClause = sCompareClause.Replace("$TurnoverCompare$", "'' As TurnoverCompare,", true);
-                            sCompareClause = sCompareClause.Replace("$RevenueCompare$", ",'' As RevenueCompare", true);
+                            sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$QuantityCompare$", "'' As QuantityCompare,", true);
+                            sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$TurnoverCompare$", "'' As TurnoverCompare,", true);
+                            sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$RevenueCompare$", ",'' As RevenueCompare", true);
                             break;
                     }
-                    sSQL = sSQL.Replace("$Compare$", sCompareClause, true);
+                    sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "$Compare$", sCompareClause, true);
                     break;
             }
             oRecordsetFooter = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
@@ -255,7 +255,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             }
             // The revenue cells are left out entirely without permission, so the footer is shorter
             // than the header by those columns.
-            if (Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
+            if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
             {
                 oRptFooter.gAddItem(oRecordsetFooter.get_Fields("SumRevenue").cValue.Format("#,##0.00"), wfEnumAligns.nAlignRight);
                 if (sCompareValues != "0")
@@ -277,7 +277,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             // gsGetRptInfoString shows the prompt for this case.
             if (lProduct != 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo).glCInt();
+                lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting).glCInt();
                 // Pages are counted over tdPeriods rows of the chosen year, because the body
                 // returns one row per period.
                 lPageCount = DataMethods.glGetDBCount(oClientInfo, "tdPeriods", msGetPeriodClause(oClientInfo, sParams, string.Empty, false, false));

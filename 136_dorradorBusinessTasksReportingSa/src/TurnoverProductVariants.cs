@@ -85,7 +85,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       bool bShowPercent = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
 
       if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", string.Empty))
-        nRespStyle = wfIRptInterface.PublicEnums.wfEnumStyles.etsResponsive_Max600;
+        nRespStyle = 0;
 
       oRptHeader = new clsRptHeader();
 
@@ -188,10 +188,10 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       switch (sCompareInfo)
       {
         case "0":
-          sSql = sSql.Replace("$QuantityCompare$", string.Empty, true);
-          sSql = sSql.Replace("$QuantityCompare2$", string.Empty, true);
-          sSql = sSql.Replace("$TurnoverCompare$", string.Empty, true);
-          sSql = sSql.Replace("$RevenueCompare$", string.Empty, true);
+          sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$QuantityCompare$", string.Empty, true);
+          sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$QuantityCompare2$", string.Empty, true);
+          sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$TurnoverCompare$", string.Empty, true);
+          sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$RevenueCompare$", string.Empty, true);
           break;
 
         case "1":
@@ -205,21 +205,21 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
           switch (sCompareMode)
           {
             case "0":
-              sTurnoverCompare = sTurnoverCompare.Replace("$Compare$", string.Empty, true);
-              sRevenueCompare = sRevenueCompare.Replace("$Compare$", string.Empty, true);
+              sTurnoverCompare = dorrador.Sys.Tools.StringFunctions.Replace(sTurnoverCompare, "$Compare$", string.Empty, true);
+              sRevenueCompare = dorrador.Sys.Tools.StringFunctions.Replace(sRevenueCompare, "$Compare$", string.Empty, true);
               break;
             case "1":
             case "2":
               sQuantityCompare2 = "'' As QuantityCompare,";
-              sTurnoverCompare = sTurnoverCompare.Replace("$Compare$", "'' As TurnoverCompare,", true);
-              sRevenueCompare = sRevenueCompare.Replace("$Compare$", ",'' As RevenueCompare", true);
+              sTurnoverCompare = dorrador.Sys.Tools.StringFunctions.Replace(sTurnoverCompare, "$Compare$", "'' As TurnoverCompare,", true);
+              sRevenueCompare = dorrador.Sys.Tools.StringFunctions.Replace(sRevenueCompare, "$Compare$", ",'' As RevenueCompare", true);
               break;
           }
 
-          sSql = sSql.Replace("$QuantityCompare$", sQuantityCompare, true);
-          sSql = sSql.Replace("$QuantityCompare2$", sQuantityCompare2, true);
-          sSql = sSql.Replace("$TurnoverCompare$", sTurnoverCompare, true);
-          sSql = sSql.Replace("$RevenueCompare$", sRevenueCompare, true);
+          sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$QuantityCompare$", sQuantityCompare, true);
+          sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$QuantityCompare2$", sQuantityCompare2, true);
+          sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$TurnoverCompare$", sTurnoverCompare, true);
+          sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$RevenueCompare$", sRevenueCompare, true);
           break;
       }
 
@@ -278,7 +278,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       switch (sCompareInfo)
       {
         case "0":
-          sSql = sSql.Replace("$Compare$", string.Empty, true);
+          sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$Compare$", string.Empty, true);
           break;
 
         case "1":
@@ -292,19 +292,19 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
           switch (sCompareMode)
           {
             case "0":
-              sCompareClause = sCompareClause.Replace("$QuantityCompare$", string.Empty, true);
-              sCompareClause = sCompareClause.Replace("$TurnoverCompare$", string.Empty, true);
-              sCompareClause = sCompareClause.Replace("$RevenueCompare$", string.Empty, true);
+              sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$QuantityCompare$", string.Empty, true);
+              sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$TurnoverCompare$", string.Empty, true);
+              sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$RevenueCompare$", string.Empty, true);
               break;
             case "1":
             case "2":
-              sCompareClause = sCompareClause.Replace("$QuantityCompare$", "'' As QuantityCompare,", true);
-              sCompareClause = sCompareClause.Replace("$TurnoverCompare$", "'' As TurnoverCompare,", true);
-              sCompareClause = sCompareClause.Replace("$RevenueCompare$", ",'' As RevenueCompare", true);
+              sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$QuantityCompare$", "'' As QuantityCompare,", true);
+              sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$TurnoverCompare$", "'' As TurnoverCompare,", true);
+              sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$RevenueCompare$", ",'' As RevenueCompare", true);
               break;
           }
 
-          sSql = sSql.Replace("$Compare$", sCompareClause, true);
+          sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$Compare$", sCompareClause, true);
           break;
       }
 
@@ -396,7 +396,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       switch (sCompareInfo)
       {
         case "0":
-          sSql = sSql.Replace("$Compare$", string.Empty, true);
+          sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$Compare$", string.Empty, true);
           break;
 
         case "1":
@@ -410,19 +410,19 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
           switch (sCompareMode)
           {
             case "0":
-              sCompareClause = sCompareClause.Replace("$QuantityCompare$", string.Empty, true);
-              sCompareClause = sCompareClause.Replace("$TurnoverCompare$", string.Empty, true);
-              sCompareClause = sCompareClause.Replace("$RevenueCompare$", string.Empty, true);
+              sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$QuantityCompare$", string.Empty, true);
+              sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$TurnoverCompare$", string.Empty, true);
+              sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$RevenueCompare$", string.Empty, true);
               break;
             case "1":
             case "2":
-              sCompareClause = sCompareClause.Replace("$QuantityCompare$", "'' As QuantityCompare,", true);
-              sCompareClause = sCompareClause.Replace("$TurnoverCompare$", "'' As TurnoverCompare,", true);
-              sCompareClause = sCompareClause.Replace("$RevenueCompare$", ",'' As RevenueCompare", true);
+              sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$QuantityCompare$", "'' As QuantityCompare,", true);
+              sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$TurnoverCompare$", "'' As TurnoverCompare,", true);
+              sCompareClause = dorrador.Sys.Tools.StringFunctions.Replace(sCompareClause, "$RevenueCompare$", ",'' As RevenueCompare", true);
               break;
           }
 
-          sSql = sSql.Replace("$Compare$", sCompareClause, true);
+          sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$Compare$", sCompareClause, true);
           break;
       }
 
@@ -487,7 +487,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       // da die Parameter aus der tdSalesRevenue-Tabelle kommen,
       // müssen die Aliase umgewandelt werden
       if (!string.IsNullOrEmpty(sClause))
-        sClause = sClause.Replace("tdProducts.", "p.", true);
+        sClause = dorrador.Sys.Tools.StringFunctions.Replace(sClause, "tdProducts.", "p.", true);
 
       // Selektivfilter
       sClause1 = "txtProductFromExt:p.ProductNumber>='$1';txtProductToExt:p.ProductNumber<='$1'";
@@ -514,7 +514,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         }
 
         if (XmlFunctions.gsGetXMLText(sParams, "chkHistoricGroups", string.Empty).bIsNotNullOrEmpty())
-          sClause1 = sClause1.Replace(sColumnPrefix + "ProductGroup", sComparePrefix + "ProductGroup", true);
+          sClause1 = dorrador.Sys.Tools.StringFunctions.Replace(sClause1, sColumnPrefix + "ProductGroup", sComparePrefix + "ProductGroup", true);
 
         if (!string.IsNullOrEmpty(sClause1))
         {
@@ -562,7 +562,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       sClause2 = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Products", string.Empty);
       if (sClause2.bIsNotNullOrEmpty())
       {
-        sClause2 = sClause2.Replace("tdProducts.", "p.", true);
+        sClause2 = dorrador.Sys.Tools.StringFunctions.Replace(sClause2, "tdProducts.", "p.", true);
         sClause = DataTools.gsClauseAnd(sClause, sClause2);
       }
 

@@ -48,14 +48,14 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         {
             wfIRptInterface.clsRptHeader oHeader  = new wfIRptInterface.clsRptHeader();
             int                          lMode;
-            wfIRptInterface.PublicEnums.wfEnumStyles lCost = wfIRptInterface.PublicEnums.wfEnumStyles.wfEnumNoStyle;
+            wfIRptInterface.PublicEnums.wfEnumStyles lCost = 0;
 
             lMode = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboMode", ""));
 
             // Without the SalesRevenue permission, the cost value and gross profit columns get the
             // read-only style. In every mode these are always the last two columns.
             if (!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
-                lCost = wfIRptInterface.PublicEnums.wfEnumStyles.wfEnumReadOnly2;
+                lCost = 0;
 
             // The cboMode value picks one of three layouts: 0 gives one total row per clerk, 1
             // splits each clerk by product group, and 2 lists every order position. Any other

@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 			if (!bAllDivisions)
 			{
 				lDivisionNr = oClientInfo.oClientProperties.lDivisionNr;
-				sDateClause = Extensions.gsClauseAnd(sDateClause, "DivisionNr=") + lDivisionNr.ToString();
+				sDateClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sDateClause, "DivisionNr=") + lDivisionNr.ToString();
 			}
 			if (sDateClause.bIsNotNullOrEmpty()) sDateClause = " AND " + sDateClause;
 			
@@ -219,7 +219,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 			string sClause;
 			sClause = "";
 			sClause = "p.InActive=0";
-			sClause = Extensions.gsClauseAnd(sClause, "(pv.IsExpired IS NULL OR pv.IsExpired=0)");
+			sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "(pv.IsExpired IS NULL OR pv.IsExpired=0)");
 			
 			string sAttrClause;
 			sAttrClause = XmlFunctions.gsGetXMLText(sParams, "AttributeClause", "");
@@ -258,7 +258,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 			lMainSupplierID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtMainSupplierID", ""));
 			if (lMainSupplierID != 0)
 			{
-				sClause = Extensions.gsClauseAnd(sClause, "p.MainSupplier=" + lMainSupplierID);
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "p.MainSupplier=" + lMainSupplierID);
 			}			
 				
 			

@@ -160,33 +160,33 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 			string sSpecialClauseDef;
 			sSpecialClauseDef = "txtWarehouseFromExt:w.WarehouseDesc>='$1';"+
 				"txtWarehouseToExt:w.WarehouseDesc<='$1'";
-			sClause = Extensions.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sSpecialClauseDef, sParams));
+			sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sSpecialClauseDef, sParams));
 			
 			sSpecialClauseDef = "txtProductFromExt:p.ProductNumber>='$1';"+
 				"txtProductToExt:p.ProductNumber<='$1';" +
 				"txtMatchcodeFrom:p.Matchcode>='$1';" +
 				"txtMatchcodeTo:p.Matchcode<='$1'";
-			sClause = Extensions.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sSpecialClauseDef, sParams));
+			sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sSpecialClauseDef, sParams));
 			
 			string sProductGroup;
 			sProductGroup = XmlFunctions.gsGetXMLText(sParams, "cboProductGroup", "");
 			
 			if (sProductGroup.bIsNotNullOrEmpty())
 			{
-				if (XmlFunctions.gsGetXMLText(sParams, "chkSubProductGroups", "").bIsNullOrEmpty()) sClause = Extensions.gsClauseAnd(sClause, "p.ProductGroup=" + sProductGroup.gs2Sql());
+				if (XmlFunctions.gsGetXMLText(sParams, "chkSubProductGroups", "").bIsNullOrEmpty()) sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "p.ProductGroup=" + sProductGroup.gs2Sql());
 				else
 				{
 					string sGroupTree;
 					sGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					
-					if (sGroupTree.bIsNotNullOrEmpty()) sClause = Extensions.gsClauseAnd(sClause, "p.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sGroupTree + "%").gs2Sql() + ")");
-					else sClause = Extensions.gsClauseAnd(sClause, "p.ProductGroup=" + sProductGroup.gs2Sql());
+					if (sGroupTree.bIsNotNullOrEmpty()) sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "p.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sGroupTree + "%").gs2Sql() + ")");
+					else sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "p.ProductGroup=" + sProductGroup.gs2Sql());
 				}
 			}
 			
 			if (DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLText(sParams, "chkOnlyOpen", "")))
 			{
-				sClause = Extensions.gsClauseAnd(sClause, " (SELECT ISNULL(SUM(WarehouseQuantity),0) FROM tdStockWarehouses sw " +
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, " (SELECT ISNULL(SUM(WarehouseQuantity),0) FROM tdStockWarehouses sw " +
 				                                 " INNER JOIN tdStockMain sm ON sw.StockMainID=sm.StockMainID " +
 				                                 " LEFT JOIN tdProductVariants pv2 ON sw.VariantID=pv2.VariantID " +
 				                                 " WHERE sm.ProductID=ts.ProductID AND sw.WarehouseID=ts.WarehouseID AND ISNULL(pv2.MainVariantID,0)=ts.VariantID) < ts.BaseQuantity");
@@ -196,7 +196,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInfo
 			lProductType = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboProductType", ""));
 			if (lProductType != 0)
 			{
-				sClause = Extensions.gsClauseAnd(sClause, "p.ProductType=" + lProductType.ToString());
+				sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "p.ProductType=" + lProductType.ToString());
 			}
 			
 			return sClause;

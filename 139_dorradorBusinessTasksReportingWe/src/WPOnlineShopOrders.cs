@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             clsRptFooter oGroupFooter = new clsRptFooter();
             string sClause = "tdSalesOrders.OrderID = " + glCInt(vntGroupValue).ToString();
 
-            sClause = gsClauseAnd(sClause, msGetClause(oClientInfo, sParams));
+            sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, msGetClause(oClientInfo, sParams));
             Recordset rs=grsGetDBRecordset(oClientInfo, "SUM(tdSalesOrderPos.InternalTurnover) AS Turnover, SUM(tdSalesOrderPos.InternalRevenue) AS Revenue", msTables, sClause, nDataSource: wfEnumDataSources.wfDataSourceData);
             if (rs.EOF)
                 return null;
@@ -199,7 +199,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
                         sCustomerGroupClause = "CustomerGroup=" + gsStr2Sql(sCustomerGroup);
                 }
                 if (sCustomerGroupClause.bIsNotNullOrEmpty())
-                    sClause = gsClauseAnd(sClause, sCustomerGroupClause);
+                    sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, sCustomerGroupClause);
             }
 
             if (mbWithProducts)
@@ -220,23 +220,23 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
                             sProductGroupClause = "tdSalesOrderPos.ProductGroup=" + gsStr2Sql(sProductGroup);
                     }
                     if (sProductGroupClause.bIsNotNullOrEmpty())
-                        sClause = gsClauseAnd(sClause, sProductGroupClause);
+                        sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, sProductGroupClause);
                 }
             }
 
             // Vertreter von - bis
             sCustomerFromTo += "txtRepresentativeFromExt:tdRepresentatives.RepresentativeNumber >= '$1';txtRepresentativeToExt:tdRepresentatives.RepresentativeNumber <= '$1';";
 
-            sClause = gsClauseAnd(sClause, gsBuildClauseFromXML(sCustomerFromTo, sParams));
+            sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, gsBuildClauseFromXML(sCustomerFromTo, sParams));
 
             // alle Mandanten (Toggle)
             if (gsGetXMLText(sParams, "chkAllDivisions", "").bIsNullOrEmpty())
-                sClause = gsClauseAnd(sClause, "tdSalesOrders.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr);
+                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "tdSalesOrders.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr);
 
             sOrderType = gsGetXMLText(sParams, "cboOrderType", "");
             if (sOrderType.bIsNotNullOrEmpty())
             {
-                sClause = gsClauseAnd(sClause, "tdSalesOrders.OrderType =" + glCInt(sOrderType).ToString());
+                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "tdSalesOrders.OrderType =" + glCInt(sOrderType).ToString());
             }
 
             string sFromDate = gsGetXMLText(sParams, "txtFromDate", "");

@@ -121,10 +121,10 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             }
 
             sClause = sClause.gsClauseAnd(gsBuildClauseFromXML(sDate, sParams));
-            sClause = gsClauseAnd(sClause, "tdSalesOrders.OrderType = 7");
+            sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "tdSalesOrders.OrderType = 7");
             // alle Mandanten (Toggle)
             if (gsGetXMLText(sParams, "chkAllDivisions", "").bIsNullOrEmpty())
-                sClause = gsClauseAnd(sClause, "tdSalesOrders.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr);
+                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "tdSalesOrders.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr);
             return sClause;
         }
 

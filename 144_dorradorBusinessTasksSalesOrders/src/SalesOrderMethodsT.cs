@@ -8,6 +8,7 @@ using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 
 using dorrador.Sys.Workflow;
+using dorrador.BusinessTasks.Sales.Stat;
 
 namespace dorrador.BusinessTasks.Sales.Orders
 {

@@ -22,6 +22,8 @@ namespace dorrador.Sys.Tools
         public static string UCase(this string sValue) => StringFunctions.UCase(sValue);
         public static int InStr(this string sValue, string sFind) => StringFunctions.InStr(-1, sValue, sFind);
         public static string gsFormatNumber(this decimal cValue, int lDecimals = 0) => DataTypeFunctions.gsFormatNumber(cValue, lDecimals);
+        public static string Format(this decimal cValue, string sFormat) => StringFunctions.Format(cValue, sFormat);
+        public static string Str(this double dValue) => DataTypeFunctions.Str(dValue);
         public static bool IsDate(this string sValue) => DataTypeFunctions.gbDate(sValue);
         public static bool gbDate(this string sValue) => DataTypeFunctions.gbDate(sValue);
         public static System.DateTime gdtCDate(this object vntValue) => DataTypeFunctions.gdtCDate(vntValue);

@@ -4,6 +4,8 @@ using dorrador.Sys.Xml;
 
 namespace dorrador.Sys.Main
 {
+    public enum wfEnumEntityDescType { wfEnumEntityDescDefault = 0 }
+
     /// <summary>
     /// The program's entities (Customers, Products, SalesOrders ...) as tsEntities describes them:
     /// EntityID, EntityName, DBTableName, DBIndexField, DBIndexFieldType (0 and 3: text key),

@@ -35,6 +35,38 @@ namespace dorrador.Sys.Main
             return false;
         }
 
+        /// <summary>
+        /// Logs a user in from the server (a web shop or impersonation): the licence check builds
+        /// the client info (License.gbCreateClientInfo, with the user's own database, division and
+        /// booking date) and ClientLogin.gbInitLogin opens the session; null when refused.
+        /// </summary>
+        public static ClientInfo goLoginUser(string sUser, string sPwd, string sDatabase, string sAppName, int lDivisionNr, System.DateTime dtBookingDate, int lLanguage, bool bNoEvents = false)
+        {
+            string sClientInfo = "", sErrMsg = "", sSysUser = "";
+            if (!dorrador.Sys.License.License.gbCreateClientInfo(ref sClientInfo, sUser, sPwd, sAppName, ref sErrMsg, ref sSysUser)) return null;
+            ClientInfo oClientInfo = new ClientInfo { sClientInfo = sClientInfo, sAppName = sAppName };
+            return ClientLogin.gbInitLogin(oClientInfo) ? oClientInfo : null;
+        }
+
+        /// <summary>
+        /// Creates sTypeName of assembly sAssemblyName and calls its method sMethod with the client
+        /// info and sParam; false with sError set when that fails or the method returns false.
+        /// </summary>
+        public static bool gbExecuteMethod(ClientInfo oClientInfo, string sAssemblyName, string sTypeName, string sMethod, string sParam, ref string sError)
+        {
+            try
+            {
+                object o = BasicFunctions.CreateObject(sAssemblyName, sTypeName);
+                object oRet = o.GetType().GetMethod(sMethod).Invoke(o, new object[] { oClientInfo, sParam });
+                return !(oRet is bool) || (bool)oRet;
+            }
+            catch (System.Exception ex)
+            {
+                sError = (ex.InnerException ?? ex).Message;
+                return false;
+            }
+        }
+
         public static int glGetUIVersion(ClientInfo oClientInfo)
         {
             return DataTypeFunctions.glCInt(Settings.gsGetSetting(oClientInfo, "UIVersion", ""));

@@ -31,5 +31,27 @@ namespace dorrador.Sys.Zip
                 return false;
             }
         }
+        /// <summary>
+        /// Zips the files of sFolder whose names match the pattern sFileRegex into sFolder +
+        /// sZipName (replaced when it exists). sPassword is not applied.
+        /// </summary>
+        public static bool gbCreateZip(ClientInfo oClientInfo, string sPassword, string sFolder, string sFileRegex, string sZipName)
+        {
+            try
+            {
+                string sZip = Path.Combine(sFolder, sZipName);
+                if (File.Exists(sZip)) File.Delete(sZip);
+                using (ZipArchive oZip = ZipFile.Open(sZip, ZipArchiveMode.Create))
+                    foreach (string sFile in Directory.GetFiles(sFolder))
+                        if (System.Text.RegularExpressions.Regex.IsMatch(Path.GetFileName(sFile), sFileRegex) && Path.GetFileName(sFile) != sZipName)
+                            oZip.CreateEntryFromFile(sFile, Path.GetFileName(sFile));
+                return true;
+            }
+            catch (Exception ex)
+            {
+                oClientInfo.LogSysEvent("gbCreateZip " + sZipName + ": " + ex.Message);
+                return false;
+            }
+        }
     }
 }

@@ -45,7 +45,7 @@ public class StockMovementTests
         return oClientInfo;
     }
 
-    // Movement type 1 adds to the target warehouse, type 2 removes from the source warehouse.
+    // Movement type 1 adds to the target warehouse, type 3 removes from the source warehouse.
     static bool gbBook(ClientInfo oClientInfo, int lPosID, int lType, int lProductID, int lWarehouseID, decimal cQuantity, decimal cPrice)
     {
         var oProps = new DynamicObject();
@@ -81,7 +81,7 @@ public class StockMovementTests
         string sIDs = StockFunctions.gsGetPossibleIDs(oClientInfo, 9521, 0, 9521);
         Assert.EndsWith(":9521:9521", sIDs);
 
-        Assert.True(gbBook(oClientInfo, 95212, 2, 9521, 9521, 4m, 0m));
+        Assert.True(gbBook(oClientInfo, 95212, 3, 9521, 9521, 4m, 0m));
 
         Assert.Equal(6m, gcStock(oClientInfo, 9521, 9521));
         Assert.Equal(6m, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdStockMain", "ProductID=9521", 0m));
@@ -98,7 +98,7 @@ public class StockMovementTests
         var oClientInfo = goPrepare(9522);
         Assert.True(gbBook(oClientInfo, 95221, 1, 9522, 9521, 3m, 1m));
 
-        Assert.False(gbBook(oClientInfo, 95222, 2, 9522, 9521, 5m, 0m));
+        Assert.False(gbBook(oClientInfo, 95222, 3, 9522, 9521, 5m, 0m));
         Assert.True(gbHasError(oClientInfo, 1002));
         // Rolled back: the stock and journals stay as the receipt left them.
         Assert.Equal(3m, gcStock(oClientInfo, 9522, 9521));
@@ -109,7 +109,7 @@ public class StockMovementTests
     public void NegativeStockIsBookedWhereProductAndWarehouseAllowIt()
     {
         var oClientInfo = goPrepare(9523);
-        Assert.True(gbBook(oClientInfo, 95231, 2, 9523, 9522, 2m, 0m));
+        Assert.True(gbBook(oClientInfo, 95231, 3, 9523, 9522, 2m, 0m));
         Assert.Equal(-2m, gcStock(oClientInfo, 9523, 9522));
     }
 
@@ -122,17 +122,17 @@ public class StockMovementTests
         Assert.NotEqual(0, Lock.glSetLock(oClientInfo, 95210, "Inventory", "INVENTORY", 9521));
         try
         {
-            // Movement type 2 is not among the lock's exclusions: no balance is left to use.
+            // Movement type 3 (exclusion "Stock") is not among the lock's exclusions: no balance is left to use.
             Assert.Equal("", StockFunctions.gsGetPossibleIDs(goSession(), 9522, 0, 9521));
             oClientInfo = goSession();
-            Assert.False(gbBook(oClientInfo, 95224, 2, 9522, 9521, 1m, 0m));
+            Assert.False(gbBook(oClientInfo, 95224, 3, 9522, 9521, 1m, 0m));
             Assert.True(gbHasError(oClientInfo, 1002));
         }
         finally
         {
             Lock.gbResetLock(oClientInfo, 95210, "Inventory");
         }
-        Assert.True(gbBook(goSession(), 95225, 2, 9522, 9521, 1m, 0m));
+        Assert.True(gbBook(goSession(), 95225, 3, 9522, 9521, 1m, 0m));
         Assert.Equal(2m, gcStock(oClientInfo, 9522, 9521));
     }
 
@@ -208,7 +208,7 @@ public class StockMovementTests
     {
         var oClientInfo = goPrepare(9521);
         Assert.True(gbBook(oClientInfo, 95214, 1, 9521, 9521, 10m, 2m));
-        Assert.True(gbBook(oClientInfo, 95215, 2, 9521, 9521, 4m, 0m));
+        Assert.True(gbBook(oClientInfo, 95215, 3, 9521, 9521, 4m, 0m));
         DataMethods2.glDBUpdate(oClientInfo, "tdStockWarehouses", "WarehouseQuantity=99", "WarehouseID=9521");
         DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='StockCheck'");
 

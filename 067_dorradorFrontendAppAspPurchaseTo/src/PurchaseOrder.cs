@@ -1,0 +1,601 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using dorrador.Sys.Data;
+using dorrador.Sys.Tools;
+using dorrador.Sys.Main;
+
+namespace dorrador.BusinessTasks.Purchase.Orders
+{
+    public class PublicEnums
+    {
+        public enum wfEnumOrderTypes : int
+        {
+            wfOrderTypeOrder = 1
+        }
+
+        public enum wfEnumPurchasePosTypes : int
+        {
+            wfPurchasePosTypeArticle = 1,
+            wfPurchasePosTypeText = 2
+        }
+    }
+
+    /// <summary>
+    /// Einkaufsvorgang (tdPurchaseOrders) mit Positionen, Steuersummen und Zahlungen
+    /// </summary>
+    public class PurchaseOrder
+    {
+        private DynamicObject moMember = null;
+        public DynamicObject oMember { get { if (moMember == null) moMember = new DynamicObject(); return moMember; } }
+
+        public PurchaseOrderItems Positions = new PurchaseOrderItems();
+        public PurchaseOrderPayments Payments = new PurchaseOrderPayments();
+        public PurchaseOrderItems Taxes = new PurchaseOrderItems();
+
+        public bool gbNew(ClientInfo oClientInfo)
+        {
+            moMember = null;
+            Positions = new PurchaseOrderItems();
+            Payments = new PurchaseOrderPayments();
+            Taxes = new PurchaseOrderItems();
+            oMember.set_Prop("OrderID", 0);
+            oMember.set_Prop("OrderDate", oClientInfo.oClientProperties.dtBookingDate);
+            oMember.set_Prop("BookingDate", oClientInfo.oClientProperties.dtBookingDate);
+            oMember.set_Prop("DivisionNr", oClientInfo.oClientProperties.lDivisionNr);
+            oMember.set_Prop("UserName", oClientInfo.oClientProperties.sCurrentUser);
+            oMember.set_Prop("CurrUnit", Currencies.gsCurrUnitInternal(oClientInfo));
+            oMember.set_Prop("CurrRate", 1);
+            return true;
+        }
+
+        /// <summary>
+        /// Übernimmt Vorgangsart und Beschreibung aus tdPurchaseOrderTypes.
+        /// </summary>
+        public bool gbInitOrderType(ClientInfo oClientInfo, int lOrderType)
+        {
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseOrderTypes", "OrderType=" + lOrderType.ToString());
+            if (rs.EOF)
+            {
+                oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Die Vorgangsart ist nicht vorhanden."));
+                return false;
+            }
+            oMember.set_Prop("OrderType", lOrderType);
+            oMember.set_Prop("OrderTypeDesc", rs.get_Item("TypeDesc").sValue);
+            return true;
+        }
+
+        public bool gbLoad(ClientInfo oClientInfo, int lOrderID)
+        {
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString());
+            if (rs.EOF)
+            {
+                oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Der Einkaufsvorgang wurde nicht gefunden."));
+                return false;
+            }
+            gbNew(oClientInfo);
+            DynamicObjectTools.gbInit(oMember, rs);
+
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseOrderPos", "OrderID=" + lOrderID.ToString(), "", "PosIndex,OrderPosID");
+            while (!rs.EOF)
+            {
+                PurchaseOrderPos oPos = new PurchaseOrderPos();
+                DynamicObjectTools.gbInit(oPos.oMember, rs);
+                Recordset rsVar = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseOrderPosVar", "OrderPosID=" + oPos.oMember.get_lProp("OrderPosID").ToString());
+                while (!rsVar.EOF)
+                {
+                    PurchaseOrderPosVar oVar = new PurchaseOrderPosVar();
+                    DynamicObjectTools.gbInit(oVar.oMember, rsVar);
+                    oPos.Variants.Add(oVar);
+                    rsVar.MoveNext();
+                }
+                Recordset rsRef = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseOrderPosRef", "OrderPosID=" + oPos.oMember.get_lProp("OrderPosID").ToString());
+                while (!rsRef.EOF)
+                {
+                    PurchaseOrderPosRef oRef = new PurchaseOrderPosRef();
+                    oRef.lReferenceID = rsRef.get_Item("ReferenceID").lValue;
+                    oRef.lReferenceType = rsRef.get_Item("ReferenceType").lValue;
+                    oPos.PosReferences.Add(oRef);
+                    rsRef.MoveNext();
+                }
+                Positions.Add(oPos);
+                rs.MoveNext();
+            }
+
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseOrderTax", "OrderID=" + lOrderID.ToString());
+            while (!rs.EOF)
+            {
+                PurchaseOrderTax oTax = new PurchaseOrderTax();
+                DynamicObjectTools.gbInit(oTax.oMember, rs);
+                Taxes.Add(oTax);
+                rs.MoveNext();
+            }
+
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseOrderPayments", "OrderID=" + lOrderID.ToString());
+            while (!rs.EOF)
+            {
+                PurchaseOrderPayment oPayment = new PurchaseOrderPayment();
+                DynamicObjectTools.gbInit(oPayment.oMember, rs);
+                Payments.Add(oPayment);
+                rs.MoveNext();
+            }
+            return true;
+        }
+    }
+
+    public class PurchaseOrderPos
+    {
+        private DynamicObject moMember = null;
+        public DynamicObject oMember { get { if (moMember == null) moMember = new DynamicObject(); return moMember; } }
+
+        public Collection Variants = new Collection();
+        public Collection PosReferences = new Collection();
+
+        public bool gbNew(ClientInfo oClientInfo, PublicEnums.wfEnumPurchasePosTypes lPosType)
+        {
+            moMember = null;
+            Variants = new Collection();
+            PosReferences = new Collection();
+            oMember.set_Prop("OrderPosID", 0);
+            oMember.set_Prop("PosType", (int)lPosType);
+            oMember.set_Prop("UnitConversion", 1m);
+            return true;
+        }
+    }
+
+    public class PurchaseOrderPosVar
+    {
+        private DynamicObject moMember = null;
+        public DynamicObject oMember { get { if (moMember == null) moMember = new DynamicObject(); return moMember; } }
+
+        public Collection SerialNumbers = new Collection();
+    }
+
+    public class PurchaseOrderPosRef
+    {
+        public int lReferenceID;
+        public int lReferenceType;
+    }
+
+    /// <summary>
+    /// Steuersumme eines Steuerschlüssels im Vorgang (tdPurchaseOrderTax)
+    /// </summary>
+    public class PurchaseOrderTax
+    {
+        private DynamicObject moMember = null;
+        public DynamicObject oMember { get { if (moMember == null) moMember = new DynamicObject(); return moMember; } }
+    }
+
+    public class PurchaseOrderPayment
+    {
+        private DynamicObject moMember = null;
+        public DynamicObject oMember { get { if (moMember == null) moMember = new DynamicObject(); return moMember; } }
+
+        /// <summary>
+        /// Ist die Inkassoart der Zahlungskondition eine Kreditkarte?
+        /// </summary>
+        public bool bCreditCard(ClientInfo oClientInfo)
+        {
+            return DataMethods.gbGetDBValuePQ(oClientInfo, "IsCreditCard", "tdPaymentConditions INNER JOIN tdCollectionTypes ON tdPaymentConditions.CollectionType = tdCollectionTypes.CollectionTypeID",
+                "ConditionID=@ConditionID", new QueryParams("ConditionID", oMember.get_lProp("PaymentCondition", 0)), false);
+        }
+    }
+
+    /// <summary>
+    /// Positionen, Steuersummen: Collection mit den Zugriffen der Aufrufer
+    /// </summary>
+    public class PurchaseOrderItems : Collection
+    {
+        public bool bAdd(object oItem) { Add(oItem); return true; }
+        public int lCount() { return Count(); }
+    }
+
+    public class PurchaseOrderPayments : PurchaseOrderItems
+    {
+        /// <summary>
+        /// Setzt die Kartendaten auf die Zahlungen mit Kreditkarten-Kondition; false, wenn es keine Zahlung gibt.
+        /// </summary>
+        public bool gbSetCreditCard(ClientInfo oClientInfo, string sCreditCard, string sCreditCardNumber, int lCreditCardValidTo, string sCreditCardPermission = "", string sCreditCardHolder = "")
+        {
+            if (lCount() == 0) return false;
+            foreach (PurchaseOrderPayment oPayment in this)
+            {
+                if (!oPayment.bCreditCard(oClientInfo)) continue;
+                oPayment.oMember.set_Prop("CreditCard", sCreditCard);
+                oPayment.oMember.set_Prop("CreditCardNumber", sCreditCardNumber);
+                oPayment.oMember.set_Prop("CreditCardValidTo", lCreditCardValidTo);
+                oPayment.oMember.set_Prop("CreditCardPermission", sCreditCardPermission);
+                oPayment.oMember.set_Prop("CreditCardHolder", sCreditCardHolder);
+            }
+            return true;
+        }
+    }
+
+    public class PurchaseOrderTools
+    {
+        /// <summary>
+        /// Nächste Positionsnummer: "" gibt "1", "7" gibt "8"; eine Nummer mit Punkt zählt die letzte Stelle hoch ("2.3" gibt "2.4").
+        /// </summary>
+        public static string gsGetNextPositionNumber(string sPosNumber)
+        {
+            if (string.IsNullOrEmpty(sPosNumber)) return "1";
+            int lDot = sPosNumber.LastIndexOf('.');
+            string sHead = lDot < 0 ? "" : sPosNumber.Substring(0, lDot + 1);
+            return sHead + (DataTypeFunctions.glCInt(sPosNumber.Substring(lDot + 1)) + 1).ToString();
+        }
+    }
+
+    public class PurchaseOrderMethods
+    {
+        /// <summary>
+        /// Setzt Lieferant, Lieferantennummer, Matchcode und Währung des Lieferanten.
+        /// </summary>
+        public static bool gbSetSupplier(ClientInfo oClientInfo, PurchaseOrder oOrder, int lSupplierID)
+        {
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSuppliers", "SupplierID=" + lSupplierID.ToString());
+            if (rs.EOF) return false;
+            oOrder.oMember.set_Prop("SupplierID", lSupplierID);
+            oOrder.oMember.set_Prop("SupplierNumber", rs.get_Item("SupplierNumber").sValue);
+            oOrder.oMember.set_Prop("Matchcode", rs.get_Item("Matchcode").sValue);
+            if (DataTools.gbExistDBField(oClientInfo, "tdSuppliers", "CurrencyUnit") && rs.get_Item("CurrencyUnit").sValue != "")
+                oOrder.oMember.set_Prop("CurrUnit", rs.get_Item("CurrencyUnit").sValue);
+            return true;
+        }
+
+        /// <summary>
+        /// Rechnet Positionssummen, Steuersummen je Steuerschlüssel und die Vorgangssummen neu.
+        /// </summary>
+        public static bool gbRecalcOrder(ClientInfo oClientInfo, PurchaseOrder oOrder)
+        {
+            Dictionary<int, PurchaseOrderTax> dicTax = new Dictionary<int, PurchaseOrderTax>();
+            decimal cOrderSum = 0;
+            foreach (PurchaseOrderPos oPos in oOrder.Positions)
+            {
+                decimal cPosTotal = DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Quantity") * oPos.oMember.get_cProp("Price") * (100 - oPos.oMember.get_cProp("Discount")) / 100, 2,
+                    DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal);
+                oPos.oMember.set_Prop("PosTotal", cPosTotal);
+                cOrderSum += cPosTotal;
+
+                int lTaxKey = oPos.oMember.get_lProp("TaxKey");
+                if (!dicTax.ContainsKey(lTaxKey))
+                {
+                    PurchaseOrderTax oNewTax = new PurchaseOrderTax();
+                    oNewTax.oMember.set_Prop("TaxKey", lTaxKey);
+                    oNewTax.oMember.set_Prop("TaxRate", lTaxKey == 0 ? 0m : Tax.gcGetTaxRate2(oClientInfo, lTaxKey));
+                    oNewTax.oMember.set_Prop("NetAmount", 0m);
+                    dicTax[lTaxKey] = oNewTax;
+                }
+                dicTax[lTaxKey].oMember.set_Prop("NetAmount", dicTax[lTaxKey].oMember.get_cProp("NetAmount") + cPosTotal);
+            }
+
+            decimal cTaxSum = 0;
+            oOrder.Taxes = new PurchaseOrderItems();
+            foreach (PurchaseOrderTax oTax in dicTax.Values)
+            {
+                decimal cTax = DataTypeFunctions.gcRound(oTax.oMember.get_cProp("NetAmount") * oTax.oMember.get_cProp("TaxRate") / 100, 2, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal);
+                oTax.oMember.set_Prop("TaxAmount", cTax);
+                cTaxSum += cTax;
+                oOrder.Taxes.Add(oTax);
+            }
+
+            oOrder.oMember.set_Prop("OrderSum", cOrderSum);
+            oOrder.oMember.set_Prop("TaxSum", cTaxSum);
+            oOrder.oMember.set_Prop("OrderSumGross", cOrderSum + cTaxSum);
+            return true;
+        }
+
+        /// <summary>
+        /// Erreicht der Vorgang den Mindestbestellwert des Lieferanten? cOrderAmount erhält die Nettosumme.
+        /// </summary>
+        public static bool gbCheckSupplierMinOrderValue(ClientInfo oClientInfo, PurchaseOrder oOrder, ref decimal cOrderAmount, ref string sComments)
+        {
+            cOrderAmount = oOrder.oMember.get_cProp("OrderSum");
+            decimal cMinOrderValue = DataMethods.gcGetDBValue(oClientInfo, "MinOrderValue", "tdSuppliers", "SupplierID=" + oOrder.oMember.get_lProp("SupplierID").ToString(), 0m,
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            if (cMinOrderValue == 0 || cOrderAmount >= cMinOrderValue) return true;
+            sComments = StringFunctions.Replace(StringFunctions.Replace(Dictionary.gsTranslate(oClientInfo, "Mindestbestellwert $1 nicht erreicht ($2)."),
+                "$1", cMinOrderValue.ToString("0.00")), "$2", cOrderAmount.ToString("0.00"));
+            return false;
+        }
+
+        /// <summary>
+        /// Offene (nicht vollständige) Vorgänge: ihre Artikelmengen gehen als Planung in tsTempDispoProductPlanning.
+        /// </summary>
+        public static bool gbAddTempDispoProductPlanning(ClientInfo oClientInfo, PurchaseOrder oOrder)
+        {
+            foreach (PurchaseOrderPos oPos in oOrder.Positions)
+            {
+                if (oPos.oMember.get_lProp("ProductID") == 0) continue;
+                QueryParams PQParams = new QueryParams();
+                PQParams.AddParam("OrderPosID", oPos.oMember.get_lProp("OrderPosID"));
+                PQParams.AddParam("ProductID", oPos.oMember.get_lProp("ProductID"));
+                PQParams.AddParam("BaseQuantity", oPos.oMember.get_cProp("BaseQuantity"));
+                PQParams.AddParam("UserName", oClientInfo.oClientProperties.sCurrentUser);
+                DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tsTempDispoProductPlanning (OrderPosID,ProductID,BaseQuantity,UserName) VALUES (@OrderPosID,@ProductID,@BaseQuantity,@UserName)", PQParams);
+            }
+            return true;
+        }
+    }
+
+    public class PurchaseOrderMethods2
+    {
+        /// <summary>
+        /// Neuer Vorgang der Vorgangsart; sReferenceOrderID gibt den Vorgang an, aus dem er entsteht (Lieferant und Positionen werden übernommen).
+        /// </summary>
+        public static PurchaseOrder goCreatePurchaseOrder(ClientInfo oClientInfo, int lOrderType, string sReferenceOrderID)
+        {
+            PurchaseOrder oOrder = new PurchaseOrder();
+            int lRefOrderID = DataTypeFunctions.glCInt(sReferenceOrderID);
+            if (lRefOrderID != 0)
+            {
+                if (!oOrder.gbLoad(oClientInfo, lRefOrderID)) return null;
+                oOrder.oMember.set_Prop("ReferenceOrderID", lRefOrderID);
+                oOrder.oMember.set_Prop("ReferenceOrderNumber", oOrder.oMember.get_sProp("OrderNumber"));
+                oOrder.oMember.set_Prop("OrderID", 0);
+                oOrder.oMember.set_Prop("OrderNumber", "");
+                oOrder.oMember.set_Prop("OrderDate", oClientInfo.oClientProperties.dtBookingDate);
+                oOrder.oMember.set_Prop("BookingDate", oClientInfo.oClientProperties.dtBookingDate);
+                oOrder.oMember.set_Prop("UserName", oClientInfo.oClientProperties.sCurrentUser);
+                foreach (PurchaseOrderPos oPos in oOrder.Positions)
+                {
+                    oPos.oMember.set_Prop("ReferenceOrderPosID", oPos.oMember.get_lProp("OrderPosID"));
+                    oPos.oMember.set_Prop("OrderPosID", 0);
+                }
+            }
+            else if (!oOrder.gbNew(oClientInfo)) return null;
+
+            if (!oOrder.gbInitOrderType(oClientInfo, lOrderType)) return null;
+            return oOrder;
+        }
+    }
+
+    public class PurchaseOrderMethodsT
+    {
+        /// <summary>
+        /// Speichert Kopf, Positionen, Varianten, Referenzen und Steuersummen. Gibt die OrderID zurück, 0 bei Fehler
+        /// (Meldung in oMember "Message"). bComplete = false speichert den Vorgang als nicht abgeschlossen.
+        /// Vor dem Speichern geht das Ereignis PurchaseOrder/Save an die Handler.
+        /// </summary>
+        public static int glSavePurchaseOrder(ClientInfo oClientInfo, PurchaseOrder oOrder, bool bComplete = false)
+        {
+            try
+            {
+                string sMessage = "";
+                if (oOrder.oMember.get_lProp("SupplierID") == 0)
+                {
+                    oOrder.oMember.set_Prop("Message", Dictionary.gsTranslate(oClientInfo, "Kein Lieferant angegeben."));
+                    return 0;
+                }
+
+                PurchaseOrderMethods.gbRecalcOrder(oClientInfo, oOrder);
+                oOrder.oMember.set_Prop("OrderCompleted", bComplete ? -1 : 0);
+
+                int lOrderID = oOrder.oMember.get_lProp("OrderID");
+                bool bNew = lOrderID == 0;
+                if (bNew)
+                {
+                    lOrderID = RecordID.glGetNextRecordID(oClientInfo, "tdPurchaseOrders");
+                    oOrder.oMember.set_Prop("OrderID", lOrderID);
+                    if (oOrder.oMember.get_sProp("OrderNumber") == "") oOrder.oMember.set_Prop("OrderNumber", lOrderID.ToString());
+                }
+
+                if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "PurchaseOrder", "Save", lOrderID.ToString(), oOrder, ref sMessage))
+                {
+                    oOrder.oMember.set_Prop("Message", sMessage);
+                    if (bNew) oOrder.oMember.set_Prop("OrderID", 0);
+                    return 0;
+                }
+
+                if (bNew)
+                    mbInsert(oClientInfo, "tdPurchaseOrders", oOrder.oMember);
+                else
+                    mbUpdate(oClientInfo, "tdPurchaseOrders", oOrder.oMember, "OrderID=" + lOrderID.ToString());
+
+                DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderPosVar", "OrderPosID IN (SELECT OrderPosID FROM tdPurchaseOrderPos WHERE OrderID=" + lOrderID.ToString() + ")");
+                DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderPosRef", "OrderPosID IN (SELECT OrderPosID FROM tdPurchaseOrderPos WHERE OrderID=" + lOrderID.ToString() + ")");
+                DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderPos", "OrderID=" + lOrderID.ToString());
+                DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderTax", "OrderID=" + lOrderID.ToString());
+
+                int lPosIndex = 0;
+                foreach (PurchaseOrderPos oPos in oOrder.Positions)
+                {
+                    lPosIndex++;
+                    if (oPos.oMember.get_lProp("OrderPosID") == 0)
+                        oPos.oMember.set_Prop("OrderPosID", RecordID.glGetNextRecordID(oClientInfo, "tdPurchaseOrderPos"));
+                    oPos.oMember.set_Prop("OrderID", lOrderID);
+                    oPos.oMember.set_Prop("PosIndex", lPosIndex);
+                    mbInsert(oClientInfo, "tdPurchaseOrderPos", oPos.oMember);
+                    foreach (PurchaseOrderPosVar oVar in oPos.Variants)
+                    {
+                        oVar.oMember.set_Prop("OrderPosID", oPos.oMember.get_lProp("OrderPosID"));
+                        mbInsert(oClientInfo, "tdPurchaseOrderPosVar", oVar.oMember);
+                    }
+                    foreach (PurchaseOrderPosRef oRef in oPos.PosReferences)
+                    {
+                        QueryParams PQParams = new QueryParams();
+                        PQParams.AddParam("OrderPosID", oPos.oMember.get_lProp("OrderPosID"));
+                        PQParams.AddParam("ReferenceID", oRef.lReferenceID);
+                        PQParams.AddParam("ReferenceType", oRef.lReferenceType);
+                        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdPurchaseOrderPosRef (OrderPosID,ReferenceID,ReferenceType) VALUES (@OrderPosID,@ReferenceID,@ReferenceType)", PQParams);
+                    }
+                }
+                foreach (PurchaseOrderTax oTax in oOrder.Taxes)
+                {
+                    oTax.oMember.set_Prop("OrderID", lOrderID);
+                    mbInsert(oClientInfo, "tdPurchaseOrderTax", oTax.oMember);
+                }
+
+                SysEvents.gbRaiseAfterEventObject(oClientInfo, "PurchaseOrder", "Save", lOrderID.ToString(), oOrder, ref sMessage);
+                return lOrderID;
+            }
+            catch (Exception ex)
+            {
+                oOrder.oMember.set_Prop("Message", Dictionary.gsTranslate(oClientInfo, "Unerwarteter Fehler beim Speichern des Einkaufsvorgangs:") + ex.Message);
+                return 0;
+            }
+        }
+
+        private static void mbInsert(ClientInfo oClientInfo, string sTable, DynamicObject oMember)
+        {
+            string sFields = "", sValues = "";
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTable, "1=2");
+            DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oMember, rs, "", ref sFields, ref sValues);
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + sTable + "(" + sFields + ") VALUES(" + sValues + ")");
+        }
+
+        private static void mbUpdate(ClientInfo oClientInfo, string sTable, DynamicObject oMember, string sClause)
+        {
+            string sExpression = "";
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", sTable, sClause);
+            DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oMember, rs, "", ref sExpression);
+            if (sExpression != "") DataMethods2.glDBUpdate(oClientInfo, sTable, sExpression, sClause);
+        }
+    }
+
+    public class PurchaseOrderPosMethods
+    {
+        /// <summary>
+        /// Setzt Artikel, Nummer, Bezeichnung, Basiseinheit und Steuerschlüssel der Position; bWithPrice holt den Lieferantenpreis.
+        /// </summary>
+        public static bool gbSetProduct(ClientInfo oClientInfo, PurchaseOrder oOrder, PurchaseOrderPos oPos, int lProductID, bool bWithPrice)
+        {
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "ProductID=" + lProductID.ToString());
+            if (rs.EOF)
+            {
+                oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Der Artikel ist nicht vorhanden."));
+                return false;
+            }
+            oPos.oMember.set_Prop("ProductID", lProductID);
+            oPos.oMember.set_Prop("ProductNumber", rs.get_Item("ProductNumber").sValue);
+            oPos.oMember.set_Prop("Name", rs.get_Item("Name").sValue);
+            oPos.oMember.set_Prop("Unit", rs.get_Item("BaseUnit").sValue);
+            oPos.oMember.set_Prop("BaseUnit", rs.get_Item("BaseUnit").sValue);
+            oPos.oMember.set_Prop("UnitConversion", 1m);
+            int lTaxGroup = Tax.glGetTaxGroup(oClientInfo, false, lProductID, 0, "");
+            if (lTaxGroup != 0)
+                oPos.oMember.set_Prop("TaxKey", Tax.glGetTaxKey(oClientInfo, lTaxGroup, "", oOrder.oMember.get_dtProp("OrderDate", DateTime.Now)));
+            if (bWithPrice) gbRefreshProductPrice(oClientInfo, oOrder, oPos);
+            return true;
+        }
+
+        /// <summary>
+        /// Bestelleinheit der Position; Umrechnung aus tdProductUnits, Basismenge folgt der Menge.
+        /// </summary>
+        public static bool gbSetProductUnit(ClientInfo oClientInfo, PurchaseOrder oOrder, PurchaseOrderPos oPos, string sUnit, bool bKeepPrice = false)
+        {
+            decimal cConversion = 1;
+            if (sUnit != oPos.oMember.get_sProp("BaseUnit") && sUnit != "")
+            {
+                QueryParams PQParams = new QueryParams();
+                PQParams.AddParam("ProductID", oPos.oMember.get_lProp("ProductID"));
+                PQParams.AddParam("Unit", sUnit);
+                Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "UnitConversion", "tdProductUnits", "ProductID=@ProductID AND Unit=@Unit", PQParams, "", "",
+                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (rs.EOF)
+                {
+                    oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Die Einheit ist für den Artikel nicht vorhanden."));
+                    return false;
+                }
+                cConversion = rs.get_Item("UnitConversion").cValue;
+            }
+            decimal cOldConversion = oPos.oMember.get_cProp("UnitConversion");
+            oPos.oMember.set_Prop("Unit", sUnit);
+            oPos.oMember.set_Prop("UnitConversion", cConversion);
+            oPos.oMember.set_Prop("BaseQuantity", oPos.oMember.get_cProp("Quantity") * cConversion);
+            if (!bKeepPrice && cOldConversion != 0)
+                oPos.oMember.set_Prop("Price", oPos.oMember.get_cProp("Price") / cOldConversion * cConversion);
+            return true;
+        }
+
+        public static bool gbSetDeliveryDate(ClientInfo oClientInfo, PurchaseOrder oOrder, PurchaseOrderPos oPos, DateTime dtDeliveryDate)
+        {
+            oPos.oMember.set_Prop("DeliveryDate", dtDeliveryDate);
+            DateTime dtOrder = oOrder.oMember.get_dtProp("DeliveryDate", DataTypeFunctions.dtNull);
+            if (dtOrder == DataTypeFunctions.dtNull || dtDeliveryDate < dtOrder)
+                oOrder.oMember.set_Prop("DeliveryDate", dtDeliveryDate);
+            return true;
+        }
+
+        /// <summary>
+        /// Einkaufspreis und Rabatt des Lieferanten (tdProductSuppliers) für die Bestelleinheit.
+        /// </summary>
+        public static bool gbRefreshProductPrice(ClientInfo oClientInfo, PurchaseOrder oOrder, PurchaseOrderPos oPos)
+        {
+            QueryParams PQParams = new QueryParams();
+            PQParams.AddParam("ProductID", oPos.oMember.get_lProp("ProductID"));
+            PQParams.AddParam("SupplierID", oOrder.oMember.get_lProp("SupplierID"));
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*", "tdProductSuppliers", "ProductID=@ProductID AND SupplierID=@SupplierID", PQParams, "", "",
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            if (rs.EOF) return false;
+            decimal cConversion = oPos.oMember.get_cProp("UnitConversion");
+            if (cConversion == 0) cConversion = 1;
+            oPos.oMember.set_Prop("Price", rs.get_Item("Price").cValue * cConversion);
+            if (DataTools.gbExistDBField(oClientInfo, "tdProductSuppliers", "Discount"))
+                oPos.oMember.set_Prop("Discount", rs.get_Item("Discount").cValue);
+            return true;
+        }
+
+        public static PurchaseOrderPos goGetPosition(ClientInfo oClientInfo, PurchaseOrder oOrder, int lOrderPosID)
+        {
+            foreach (PurchaseOrderPos oPos in oOrder.Positions)
+                if (oPos.oMember.get_lProp("OrderPosID") == lOrderPosID) return oPos;
+            return null;
+        }
+    }
+
+    public class PurchaseOrderPosVarTools
+    {
+        /// <summary>
+        /// Hauptvariante: die Variante ohne Lagerdimension (MainVariantID der Variante), sonst die Variante selbst.
+        /// </summary>
+        public static int glGetMainVariantID(ClientInfo oClientInfo, int lProductID, int lVariantID)
+        {
+            int lMain = DataMethods.glGetDBValue(oClientInfo, "MainVariantID", "tdProductVariants", "ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString(), 0,
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            return lMain != 0 ? lMain : lVariantID;
+        }
+    }
+
+    public class PurchaseOrderApprovals
+    {
+        /// <summary>
+        /// Freigabe, deren Wertgrenze der Vorgang erreicht (tdPurchaseOrderApprovals, höchste Grenze zuerst), 0 = keine.
+        /// </summary>
+        public static int glGetApprovalID(ClientInfo oClientInfo, PurchaseOrder oOrder)
+        {
+            QueryParams PQParams = new QueryParams();
+            PQParams.AddParam("OrderSum", oOrder.oMember.get_cProp("OrderSum"));
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "ApprovalID", "tdPurchaseOrderApprovals", "MinOrderSum<=@OrderSum", PQParams, "", "MinOrderSum DESC",
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            return rs.EOF ? 0 : rs.get_Item("ApprovalID").lValue;
+        }
+
+        /// <summary>
+        /// Nächste noch offene Freigabestufe nach ApprovalLevelID, 0 = alle Stufen erteilt.
+        /// </summary>
+        public static int glGetNextLevelID(ClientInfo oClientInfo, PurchaseOrder oOrder)
+        {
+            QueryParams PQParams = new QueryParams();
+            PQParams.AddParam("ApprovalID", oOrder.oMember.get_lProp("ApprovalID"));
+            PQParams.AddParam("LevelID", oOrder.oMember.get_lProp("ApprovalLevelID"));
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "LevelID", "tdPurchaseOrderApprovalLevels", "ApprovalID=@ApprovalID AND LevelID>@LevelID", PQParams, "", "LevelID",
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            return rs.EOF ? 0 : rs.get_Item("LevelID").lValue;
+        }
+    }
+
+    public class QuantityFormulas
+    {
+        /// <summary>
+        /// Namen der Parameter einer Mengenformel: die [Name]-Platzhalter im FormulaText, jeder einmal, in der Reihenfolge des Auftretens.
+        /// </summary>
+        public static string[] gasGetParameterNames(ClientInfo oClientInfo, int lFormulaID)
+        {
+            string sFormula = DataMethods.gsGetDBValue(oClientInfo, "FormulaText", "tdQuantityFormulas", "FormulaID=" + lFormulaID.ToString());
+            List<string> lstNames = new List<string>();
+            foreach (System.Text.RegularExpressions.Match oMatch in System.Text.RegularExpressions.Regex.Matches(sFormula, @"\[([^\]]+)\]"))
+                if (!lstNames.Contains(oMatch.Groups[1].Value)) lstNames.Add(oMatch.Groups[1].Value);
+            return lstNames.ToArray();
+        }
+    }
+}

@@ -1,0 +1,61 @@
+using System.Data;
+using dorrador.BusinessTasks.Reporting.wfIRptInterface;
+using dorrador.Sys.Data;
+using dorrador.Sys.DataConnection;
+using dorrador.Sys.Tools;
+using Xunit;
+
+// Report lists, part 2 (130, 131, 133, 134, 136, 138, 139): a report class is created by name from
+// its tsReportingPage row, as the report engines do, and run through IRptInterface on the schema's
+// rows. (ReportListsTests creates every reporting page row's class, these parts' rows included.)
+public class ReportLists2Tests
+{
+    const string ClientID = "wf00000000-0000-0000-0000-000000000001";
+
+    static ClientInfo goSession()
+    {
+        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
+        {
+            cnn.Open();
+            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
+            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
+            oParam.Value = ClientID;
+            cmd.Parameters.Add(oParam);
+            cmd.ExecuteNonQuery();
+        }
+        return ClientLogin.goGetClientInfo(ClientID, "");
+    }
+
+    static IRptInterface goReport(ClientInfo oClientInfo, string sReportingName)
+    {
+        string sClause = "ReportingName=" + DataTools.gsStr2Sql(sReportingName);
+        string sComponent = DataMethods.gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", sClause);
+        string sFullClassName = DataMethods.gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", sClause);
+        return (IRptInterface)BasicFunctions.CreateObject(sComponent, sFullClassName);
+    }
+
+    static string[] gasColumn(Recordset rs, string sField)
+    {
+        var a = new System.Collections.Generic.List<string>();
+        for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) a.Add(rs[sField].sValue);
+        return a.ToArray();
+    }
+
+    // 131 Reminders: the batch log counts the proposal rows of open batches and the reminders of
+    // processed ones, for the batches of the chosen creator.
+    [Fact]
+    public void BatchLogCountsRowsPerBatchByStateAndCreator()
+    {
+        var oClientInfo = goSession();
+        var oRpt = goReport(oClientInfo, "BatchesStack");
+        string sParams = "<DlgParams><cboBatchState>0</cboBatchState><cboCreatorName>ADM</cboCreatorName></DlgParams>";
+        string sInfo = "";
+        Assert.Equal(1, oRpt.glGetRptPageCount(oClientInfo, sParams, ref sInfo));
+        var rs = oRpt.grsGetRptBody(oClientInfo, sParams, 1);
+        Assert.Equal(new[] { "Mahnlauf März" }, gasColumn(rs, "BatchDesc"));
+        Assert.Equal(new[] { "2" }, gasColumn(rs, "Anzahl"));
+        rs = oRpt.grsGetRptBody(oClientInfo, "<DlgParams><cboBatchState>1</cboBatchState></DlgParams>", 1);
+        Assert.Equal(new[] { "Mahnlauf Februar" }, gasColumn(rs, "BatchDesc"));
+        Assert.Equal(new[] { "1" }, gasColumn(rs, "Anzahl"));
+    }
+}
