@@ -1729,6 +1729,10 @@ ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS CatalogTree varchar(255),
 ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS RequiresPermission smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS HideProduct smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdWPPortals ADD COLUMN IF NOT EXISTS UseApprovals smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
+-- 147's discount rules as the shop's product price reads them: the display setting, the product's discount flag.
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS ShowDiscounts integer NOT NULL DEFAULT 0;
+ALTER TABLE tdCustomerGroups ADD COLUMN IF NOT EXISTS ShowDiscounts integer NOT NULL DEFAULT 0;
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS GetsDiscount smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdWPShoppingCarts (ShoppingCartID integer PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0, CartType integer NOT NULL DEFAULT 1,
   ClientID varchar(50), ContactID integer NOT NULL DEFAULT 0, AddressID integer NOT NULL DEFAULT 0, CustomerID integer NOT NULL DEFAULT 0,
   DeliveryAddressID integer NOT NULL DEFAULT 0, PaymentAddressID integer NOT NULL DEFAULT 0, ShipmentCondition varchar(50), PaymentCondition integer NOT NULL DEFAULT 0,
