@@ -1762,3 +1762,616 @@ INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUE
   (20, 'KeyCustomer', '-1'), (22, 'TaskDescRegistration', 'Benachrichtigung $ProductNumber$ an $EMailAddress$') ON CONFLICT DO NOTHING;
 INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (21, 'PricePost', '', 'EUR'),
   (22, 'SuccessText', '', 'Gespeichert'), (22, 'EMailFormatError', '', 'Falsche Adresse: $EMailAddress$') ON CONFLICT DO NOTHING;
+-- ---------------------------------------------------------------------------------------------
+-- 110 BusinessTasks.Base.MailProvider.Imap: the result rows of the IMAP folder-settings check
+-- (the provider itself is joined by the mfIMAP row of tsMailFolderTypes, 091's section)
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tsTempMailCheckFolder (UserInitials varchar(50), CheckStep integer, FolderID integer,
+  CheckResultType integer NOT NULL DEFAULT 0, CheckResultText text);
+
+-- ---------------------------------------------------------------------------------------------
+-- 056 BusinessTasks.Accounting.PaymentProposal: the open supplier items a payment proposal
+-- selects, the proposal's settings (tdPaymentBaseData) and batch columns; the proposal runs as
+-- the server process CreatePaymentProposal, its batch run raises 057's SEPA handler.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdOpenItemsCredMain ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 1,
+  ADD COLUMN IF NOT EXISTS Completed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS WaitState smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PaymentBlocked smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CollectionType varchar(50),
+  ADD COLUMN IF NOT EXISTS DueDate timestamp, ADD COLUMN IF NOT EXISTS DueDateCashDiscount1 timestamp, ADD COLUMN IF NOT EXISTS DueDateCashDiscount2 timestamp,
+  ADD COLUMN IF NOT EXISTS CashDiscountPercentage1 numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountPercentage2 numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SumInvoiced numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPayed numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SumCashDiscount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS HasSumCashDiscountable smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SumInvoicedCashDiscountable numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierGroup varchar(50), ADD COLUMN IF NOT EXISTS IsPaymentBlocked smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdBaseNumberFormats ADD COLUMN IF NOT EXISTS NumberDigits integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdSupplierGroups (SupplierGroupName varchar(50) PRIMARY KEY, SupplierGroupTree varchar(255));
+ALTER TABLE tdBankDataS ADD COLUMN IF NOT EXISTS BankCollection smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdCollectionTypes (CollectionTypeID varchar(50) PRIMARY KEY, PaymentAllowed smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPaymentBaseData (BaseDataName varchar(100), DivisionNr integer, BaseDataValue varchar(255),
+  PRIMARY KEY (BaseDataName, DivisionNr));
+ALTER TABLE tdPaymentBatches ADD COLUMN IF NOT EXISTS BatchDesc varchar(255), ADD COLUMN IF NOT EXISTS DivisionNumber integer,
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS BatchState integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingDate timestamp,
+  ADD COLUMN IF NOT EXISTS ProposalParams text;
+ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS ProcessFlag integer, ADD COLUMN IF NOT EXISTS ErrorText varchar(255),
+  ADD COLUMN IF NOT EXISTS CashDiscountAmount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PaymentAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CashDiscountAmountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SetCompleted integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CompletedAccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingText varchar(255),
+  ADD COLUMN IF NOT EXISTS LinkPosID integer NOT NULL DEFAULT 0;
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CreatePaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreatePaymentProposal', 50);
+-- 081 jQuery elements: page 3 with a tab menu of its subpages (4 open to the group Partner only,
+-- 5 for all, 6 not in the menu). 084 shop elements: page 7 reorders a sales order into the cart
+-- and shows the cart's tax figures; the sales order (9601) with a goods and a coupon position.
+ALTER TABLE tdWPPages ADD COLUMN IF NOT EXISTS ShowInMenu smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsIntranetPage smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CheckRights smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ShowCondition integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS MenuAction varchar(100);
+CREATE TABLE IF NOT EXISTS tdSalesOrderPos (OrderPosID integer PRIMARY KEY);
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS OrderID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdSalesOrderPosVariants (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdShipmentConditions (ShipmentCondName varchar(50) PRIMARY KEY);
+ALTER TABLE tdShipmentConditions ADD COLUMN IF NOT EXISTS ShipmentCondProductID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdPaymentConditions ADD COLUMN IF NOT EXISTS PaymentCondProductID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdCoupons (CouponID integer PRIMARY KEY);
+ALTER TABLE tdCoupons ADD COLUMN IF NOT EXISTS ProductID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdProductStates (StateID integer PRIMARY KEY, WebPortalLock smallint NOT NULL DEFAULT 0);
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ProductState integer NOT NULL DEFAULT 0;
+INSERT INTO tdWPPages (PageID, PortalID, ParentPage, PageIndex, PageDesc, ShowInMenu, CheckRights) VALUES (3, 1, 0, 3, 'Konto', 0, 0),
+  (4, 1, 3, 1, 'Bestellungen', -1, -1), (5, 1, 3, 2, 'Adressen', -1, -1), (6, 1, 3, 3, 'Intern', 0, 0), (7, 1, 0, 7, 'Warenkorb', 0, 0)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdWPRecordPermissions (EntityID, RecordID, PermissionGroup) VALUES (5500, 4, 'Partner') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
+  (811, 'PageMenuTab', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.PageMenuTab'),
+  (841, 'OrderIntoShoppingCart', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.OrderIntoShoppingCart'),
+  (842, 'ShoppingCartTaxSum', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.ShoppingCartTaxSum')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
+  (30, 1, 3, 0, 1, 'AccountMenu', 811), (71, 1, 7, 0, 1, 'Reorder', 841), (72, 1, 7, 0, 2, 'TaxSum', 842) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (72, 'CartType', '1') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (72, 'ValueTextNet', '', '$1 Stk.: $4 MwSt. ($3 %) auf $2')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, SalesUnit, Taxation, Name1) VALUES (9611, 'GS-9611', 'Stk', 'Stk', 1, 'Gutschein')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopProducts (ProductID) VALUES (9611) ON CONFLICT DO NOTHING;
+INSERT INTO tdCoupons (CouponID, ProductID) VALUES (9611, 9611) ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, ProductID, Quantity) VALUES (96011, 9601, 9471, 3), (96012, 9601, 9611, 1) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 016 BusinessTasks.Base.DataReorg, 090 InfoBudget, 087 BaseAddressImport, 039 ChiefInfo
+-- ---------------------------------------------------------------------------------------------
+-- 016: sales statistics details with the groups they were booked under; the procedure
+-- spwfStatSalesReorg rebuilds the customer-group totals from a start period.
+CREATE TABLE IF NOT EXISTS tdStatSalesDetail (StatID integer PRIMARY KEY, SalesPeriod integer, CustomerID integer NOT NULL DEFAULT 0,
+  ProductID integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0, CustomerGroup varchar(50), ProductGroup varchar(50),
+  RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, Turnover numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatSalesCustomerGroups (CustomerGroup varchar(50), SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Revenue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE OR REPLACE FUNCTION spwfStatSalesReorg(lStartPeriod integer) RETURNS void LANGUAGE sql AS $$
+  DELETE FROM tdStatSalesCustomerGroups WHERE SalesPeriod >= lStartPeriod;
+  INSERT INTO tdStatSalesCustomerGroups (CustomerGroup, SalesPeriod, DivisionNr, Turnover)
+    SELECT CustomerGroup, SalesPeriod, DivisionNr, SUM(Turnover) FROM tdStatSalesDetail WHERE SalesPeriod >= lStartPeriod
+    GROUP BY CustomerGroup, SalesPeriod, DivisionNr;
+$$;
+INSERT INTO tdStatSalesDetail (StatID, SalesPeriod, CustomerID, CustomerGroup, Turnover) VALUES
+  (1601, 2023012, 12211, 'Alt', 100), (1602, 2024001, 12211, 'Alt', 200), (1603, 2024002, 12211, 'Alt', 300) ON CONFLICT DO NOTHING;
+-- 090: monthly sales budgets per customer and the sales statistics of the year before.
+CREATE TABLE IF NOT EXISTS tdBudgetSalesCustomers (CustomerID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+  TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatSalesCustomers (CustomerID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+  Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Revenue numeric(19,4) NOT NULL DEFAULT 0);
+INSERT INTO tdPeriods (Period) SELECT 2024000 + m FROM generate_series(1, 12) m ON CONFLICT DO NOTHING;
+INSERT INTO tdStatSalesCustomers (CustomerID, SalesPeriod, Turnover) VALUES (12212, 2023003, 750) ON CONFLICT DO NOTHING;
+-- 087: the staged addresses of the import, the columns of the addresses and contacts it creates,
+-- and the fields an imported address is matched on (Name1 and PostalCode).
+CREATE TABLE IF NOT EXISTS tsTempAddressImport (ImportPosID integer PRIMARY KEY, ImportUserInitials varchar(50), Matchcode varchar(100),
+  Name1 varchar(100), Name2 varchar(100), Street varchar(100), Street2 varchar(100), Country varchar(10), PostalCode varchar(20),
+  City varchar(100), Language varchar(10), AddrTitle varchar(50), ContactName varchar(100), FormOfAddress varchar(100), PhoneNr varchar(50),
+  MobilePhone varchar(50), FaxNr varchar(50), EMail varchar(255), Homepage varchar(255), IsPrivateAddress integer NOT NULL DEFAULT 0,
+  MemoText text, CreateCustomer integer NOT NULL DEFAULT 0, CustomerNumber varchar(50), CustomerCurrencyUnit varchar(10),
+  CustomerEUVATNumber varchar(50), CustomerPriceType varchar(10), CustomerPaymentConditions varchar(50), DatevAccount varchar(50),
+  FirstName varchar(100), LastName varchar(100), CompanyStreet varchar(100), CompanyCountry varchar(10), CompanyPostalCode varchar(20),
+  CompanyCity varchar(100), Duplicates varchar(255));
+CREATE TABLE IF NOT EXISTS tdAddressTitles (TitleID varchar(50) PRIMARY KEY, StdContactName varchar(255), StdFormOfAddress varchar(255));
+CREATE TABLE IF NOT EXISTS tdContactTitles (ContactTitleName varchar(50) PRIMARY KEY, ContactTitleDesc varchar(100));
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS FormOfAddress varchar(100), ADD COLUMN IF NOT EXISTS PhoneNr varchar(50),
+  ADD COLUMN IF NOT EXISTS MobilePhone varchar(50), ADD COLUMN IF NOT EXISTS FaxNr varchar(50), ADD COLUMN IF NOT EXISTS Homepage varchar(255),
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS FromImport varchar(50),
+  ADD COLUMN IF NOT EXISTS MemoText text;
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS ContactNumber varchar(50), ADD COLUMN IF NOT EXISTS FirstName varchar(100),
+  ADD COLUMN IF NOT EXISTS LastName varchar(100), ADD COLUMN IF NOT EXISTS Language varchar(10), ADD COLUMN IF NOT EXISTS AddrTitle varchar(50),
+  ADD COLUMN IF NOT EXISTS FormOfAddress varchar(100), ADD COLUMN IF NOT EXISTS PhoneNr varchar(50), ADD COLUMN IF NOT EXISTS MobilePhone varchar(50),
+  ADD COLUMN IF NOT EXISTS FaxNr varchar(50), ADD COLUMN IF NOT EXISTS Homepage varchar(255), ADD COLUMN IF NOT EXISTS MainContact varchar(10),
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
+INSERT INTO tsDoubleCheckFields (EntityID, FieldName) SELECT EntityID, f FROM tsEntities, (VALUES ('Name1'), ('PostalCode')) v(f)
+  WHERE DBTableName = 'tdAddresses' ON CONFLICT DO NOTHING;
+INSERT INTO tsTempAddressImport (ImportPosID, ImportUserInitials, Name1, PostalCode, City, FirstName, LastName) VALUES
+  (8701, 'ADM', 'Import Neu GmbH', '10115', 'Berlin', 'Eva', 'Neu'), (8702, 'ADM', 'Müller GmbH', NULL, 'München', '', '');
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('AddressImportDirect', 'dorrador.BusinessTasks.Base.BaseAddressImport', 'dorrador.BusinessTasks.Base.BaseAddressImport.AddressImportDirectProcess', 50) ON CONFLICT DO NOTHING;
+-- 039: the chief-info report by its reporting name.
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('ChiefInfo', 'dorrador.BusinessTasks.Reporting.ChiefInfo', 'ChiefInfo', 'dorrador.BusinessTasks.Reporting.ChiefInfo.ChiefInfo') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 071 SmartReport engine: a report design (report, sections, fields, field types from 070 made
+-- by CreateObject, field properties, page settings, formats, show conditions). Report 9001 lists
+-- the leads of the Leadlists report page (tsReportingPage) in a position block.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdSmartReports (ReportID int PRIMARY KEY, ReportDesc varchar(255), ReportWidth numeric(10,2),
+  ReportHeight numeric(10,2), DefaultFormat int DEFAULT 0, LanguageSelection int DEFAULT 0, ReportName varchar(100), PrintPages int DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSmartReportSectionTypes (TypeID int PRIMARY KEY, TypeDesc varchar(100), FixSortIndex int DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSmartReportSections (SectionID int PRIMARY KEY, ReportID int, SectionDesc varchar(255),
+  SectionHeight numeric(10,2), PosIndex int DEFAULT 0, SectionType int, ParentSectionID int DEFAULT 0, DataSource varchar(255),
+  DataSourceParams text, GroupColumn varchar(100), ColorRotation varchar(255), ColumnCount int DEFAULT 0, RowCountType int DEFAULT 0,
+  MaxRowCount int DEFAULT 0, PageBreak int DEFAULT 0, PageBreakCondition int DEFAULT 0, PageBreakConditionInvert int DEFAULT 0,
+  ShowConditionID int DEFAULT 0, Invert int DEFAULT 0, IsMainDataSource int DEFAULT 0, GUID varchar(50), ReferenceGUID varchar(50),
+  FixSortColumn varchar(100), FixSortDirection int DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSmartReportFieldTypes (TypeID int PRIMARY KEY, TypeDesc varchar(100), BusinessComponent varchar(255),
+  BusinessTaskFullName varchar(255));
+CREATE TABLE IF NOT EXISTS tdSmartReportFields (FieldID int PRIMARY KEY, SectionID int, FieldType int, FieldTop numeric(10,2),
+  FieldLeft numeric(10,2), FieldWidth numeric(10,2), FieldHeight numeric(10,2), FieldDesc varchar(255), FieldLevel int DEFAULT 0,
+  ShowConditionID int DEFAULT 0, Invert int DEFAULT 0, HeightType int DEFAULT 0, PositionType int DEFAULT 0, FieldSplitting int DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSmartReportFieldProperties (FieldID int, PropertyName varchar(100), PropertyValue text);
+CREATE TABLE IF NOT EXISTS tdSmartReportPageSettings (ReportID int PRIMARY KEY, BackgroundColor varchar(50), Color varchar(50),
+  BorderRight numeric(10,2), BorderLeft numeric(10,2), BorderTop numeric(10,2), BorderBottom numeric(10,2), FontFamily varchar(100), FontSize varchar(20));
+CREATE TABLE IF NOT EXISTS tdSmartReportFormats (FormatID int PRIMARY KEY, ReportID int, FormatName varchar(100));
+CREATE TABLE IF NOT EXISTS tdSmartReportShowConditions (ConditionID int PRIMARY KEY, ReportID int, ConditionDesc varchar(255),
+  ConditionType int, CombinationType int, ValueType int, ValueDataSource varchar(255), ValueField varchar(100), CompareOperator int,
+  CompareValue varchar(255), CompareValueSource int);
+CREATE TABLE IF NOT EXISTS tsReportingPageStd (ReportingName varchar(100) PRIMARY KEY, FieldList text, Headers text);
+INSERT INTO tdSmartReportSectionTypes (TypeID, TypeDesc, FixSortIndex) VALUES (1, 'FirstPageHeader', 1), (2, 'PageHeader', 2),
+  (3, 'LastPageFooter', 9), (4, 'PageFooter', 8), (5, 'PositionContainer', 5), (6, 'PositionHead', 4), (7, 'Position', 5), (8, 'PositionFoot', 6);
+INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES
+  (1, 'StaticLabel', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.StaticLabel'),
+  (2, 'DataLabel', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.DataLabel'),
+  (3, 'AggregationDataLabel', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.AggregationDataLabel'),
+  (4, 'BarCode2', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.BarCode2');
+INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, ReportName) VALUES (9001, 'Leads', 210, 297, 'LeadReport');
+INSERT INTO tdSmartReportPageSettings (ReportID, BorderRight, BorderLeft, BorderTop, BorderBottom, FontFamily, FontSize) VALUES (9001, 10, 10, 10, 10, 'Arial', '10pt');
+INSERT INTO tdSmartReportSections (SectionID, ReportID, SectionDesc, SectionHeight, PosIndex, SectionType, ParentSectionID, DataSource, IsMainDataSource, GUID) VALUES
+  (9101, 9001, 'Kopf', 20, 1, 2, 0, NULL, 0, 'sr-9101'),
+  (9102, 9001, 'Leads', 0, 2, 5, 0, '2;Leadlists', -1, 'sr-9102'),
+  (9103, 9001, 'Zeile', 6, 1, 7, 9102, NULL, 0, 'sr-9103'),
+  (9104, 9001, 'Summe', 6, 2, 8, 9102, NULL, 0, 'sr-9104');
+INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldLeft, FieldWidth, FieldHeight, FieldDesc) VALUES
+  (9201, 9101, 1, 0, 0, 100, 10, 'Titel'),
+  (9202, 9103, 2, 0, 0, 40, 6, 'Leadnummer'),
+  (9203, 9103, 4, 0, 50, 40, 6, 'Barcode'),
+  (9204, 9104, 3, 0, 0, 40, 6, 'Anzahl');
+INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) VALUES
+  (9201, 'Text', 'Leadliste'), (9202, 'DataField', 'Leadnummer'), (9203, 'BarCodeField', 'Leadnummer'), (9203, 'BarcodeType', '8'),
+  (9204, 'AggregationType', '0');
+
+-- ---------------------------------------------------------------------------------------------
+-- 116 PPS orders (positions as a tree over ParentPosID, states), work plans and their positions
+-- built from the current user's scheduling rows of a journal, PPS proposals. 067 the purchase
+-- orders (positions, variants, references, tax totals per tax key, payments, approvals); 120
+-- purchase proposals and their batches, production proposals and basic production orders.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdPPSOrders (PPSOrderID integer PRIMARY KEY, PPSOrderNumber varchar(50), PPSOrderConfigID integer NOT NULL DEFAULT 0,
+  ProductID integer NOT NULL DEFAULT 0, OrderQuantity numeric(19,4) NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0, IsClosed smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSOrderStates (PPSOrderID integer PRIMARY KEY, State1 numeric(19,4) NOT NULL DEFAULT 0, State2 numeric(19,4) NOT NULL DEFAULT 0,
+  State3 numeric(19,4) NOT NULL DEFAULT 0, State4 numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSOrderPositions (PPSOrderPosID integer PRIMARY KEY, PPSOrderID integer NOT NULL DEFAULT 0, ParentPosID integer NOT NULL DEFAULT 0,
+  PosIndex integer NOT NULL DEFAULT 0, ComponentPosTypeID integer NOT NULL DEFAULT 0, ReferenceKeyID integer NOT NULL DEFAULT 0,
+  ReferenceKeyVariantID integer NOT NULL DEFAULT 0, DescriptionText varchar(255), ProductNumber varchar(100), Name varchar(255), PosUnit varchar(50),
+  ComponentQuantity numeric(19,8) NOT NULL DEFAULT 0, PPSSubOrderID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSOrderPosStates (PPSOrderPosID integer PRIMARY KEY, State1 numeric(19,4) NOT NULL DEFAULT 0, State2 numeric(19,4) NOT NULL DEFAULT 0,
+  State3 numeric(19,4) NOT NULL DEFAULT 0, State4 numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSOrderConfigTemplates (PPSOrderConfigID integer PRIMARY KEY, CommissionStockWarehouseID integer);
+CREATE TABLE IF NOT EXISTS tdPPSOrderWorkplans (PPSOrderWorkplanID integer PRIMARY KEY, PPSOrderID integer NOT NULL DEFAULT 0, PPSJournalID integer NOT NULL DEFAULT 0,
+  StartDate timestamp, EndDate timestamp, CreationDate timestamp, CreationUser varchar(50));
+CREATE TABLE IF NOT EXISTS tdPPSOrderWorkplanPositions (PPSOrderWorkplanPosID integer PRIMARY KEY, PPSOrderWorkplanID integer NOT NULL DEFAULT 0,
+  PPSOrderPosID integer NOT NULL DEFAULT 0, PPSJournalPosID integer NOT NULL DEFAULT 0, PlanningID integer NOT NULL DEFAULT 0, PlanningPosID integer NOT NULL DEFAULT 0,
+  TimeTypeID integer NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0, ResourceGroupID integer NOT NULL DEFAULT 0, ResourceCatalogID integer NOT NULL DEFAULT 0,
+  GroupAllocationID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, Duration integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tsTempPPSScheduling (UserInitials varchar(50), PPSJournalID integer NOT NULL DEFAULT 0, PPSOrderPosID integer NOT NULL DEFAULT 0,
+  TimeTypeID integer NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0, ResourceGroupID integer NOT NULL DEFAULT 0, ResourceCatalogID integer NOT NULL DEFAULT 0,
+  StartDate timestamp, EndDate timestamp, Duration integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSJournalOrderPosStates (PPSJournalPosID integer PRIMARY KEY, PPSJournalID integer NOT NULL DEFAULT 0, PPSOrderPosID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdResourceGroupAllocations (AllocationID integer PRIMARY KEY, PPSOrderWorkplanPosID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdResourceCatalogAllocations (AllocationID integer PRIMARY KEY, PPSOrderWorkplanPosID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWorkProcesses (WorkProcessID integer PRIMARY KEY);
+ALTER TABLE tdWorkProcesses ADD COLUMN IF NOT EXISTS WorkProcessNumber varchar(50);
+CREATE TABLE IF NOT EXISTS tdComponentTimeTypes (ComponentTimeTypeID integer PRIMARY KEY, TimeDesc varchar(100));
+ALTER TABLE tdResourcePlannings ADD COLUMN IF NOT EXISTS IsReadOnly smallint NOT NULL DEFAULT 0;
+-- The calendar allocations of a planning (121 Planning.bDelete removes them with the planning).
+CREATE TABLE IF NOT EXISTS tdResourceAllocation (AllocationID integer PRIMARY KEY, AllocationPlanID integer NOT NULL DEFAULT 0,
+  PlanningAllocationID integer NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0, AllocFrom timestamp, AllocTo timestamp,
+  CalendarID integer NOT NULL DEFAULT 0, AllocAmount numeric(19,8) NOT NULL DEFAULT 0, AllocPriority integer NOT NULL DEFAULT 0, AllocationReminderDate timestamp);
+CREATE TABLE IF NOT EXISTS tdPPSProposals (PPSProposalID integer PRIMARY KEY, ProductID integer NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0,
+  BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, Description varchar(255), ProposalDate timestamp, CreationDate timestamp, CreationUser varchar(50),
+  DivisionNr integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSProposalOrders (PPSProposalOrderID integer PRIMARY KEY, PPSProposalID integer NOT NULL DEFAULT 0, PPSOrderID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSProposalReferences (PPSProposalReferenceID serial PRIMARY KEY, PPSProposalID integer NOT NULL DEFAULT 0,
+  ReferenceType integer NOT NULL DEFAULT 0, ReferenceID integer NOT NULL DEFAULT 0);
+INSERT INTO tdWorkProcesses (WorkProcessID, WorkProcessNumber) VALUES (9601, 'AG-10') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponentTimeTypes (ComponentTimeTypeID, TimeDesc) VALUES (1, 'Rüstzeit'), (2, 'Stückzeit') ON CONFLICT DO NOTHING;
+INSERT INTO tdPPSOrders (PPSOrderID, PPSOrderNumber, ProductID, OrderQuantity) VALUES (9601, 'PA-9601', 9651, 10);
+INSERT INTO tdPPSOrderStates (PPSOrderID, State1, State3) VALUES (9601, 10, 4);
+INSERT INTO tdPPSOrderConfigTemplates (PPSOrderConfigID, CommissionStockWarehouseID) VALUES (9691, 5), (9692, NULL);
+INSERT INTO tdPPSOrders (PPSOrderID, PPSOrderNumber, PPSOrderConfigID) VALUES (9602, 'PA-9602', 9691), (9603, 'PA-9603', 9692);
+INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('CommissionStockWarehouseID', '3');
+INSERT INTO tdPPSOrderPositions (PPSOrderPosID, PPSOrderID, ParentPosID, PosIndex, ComponentPosTypeID, ReferenceKeyID, DescriptionText, ProductNumber, Name, PosUnit, ComponentQuantity) VALUES
+  (960101, 9601, 0, 1, 1, 9652, 'Baugruppe', 'P-9652', 'Baugruppe', 'Stk', 1),
+  (960102, 9601, 960101, 1, 3, 9601, 'Drehen', NULL, NULL, NULL, 0),
+  (960103, 9601, 0, 2, 2, 9653, 'Blech', 'P-9653', 'Blech', 'kg', 2.5);
+INSERT INTO tdPPSJournalOrderPosStates (PPSJournalPosID, PPSJournalID, PPSOrderPosID) VALUES (96011, 77, 960102);
+INSERT INTO tsTempPPSScheduling (UserInitials, PPSJournalID, PPSOrderPosID, TimeTypeID, StartDate, EndDate, Duration) VALUES
+  ('ADM', 77, 960102, 1, '2026-03-02 08:00', '2026-03-02 09:00', 3600),
+  ('ADM', 77, 960102, 2, '2026-03-02 09:00', '2026-03-03 12:00', 97200);
+-- Purchase orders
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS CurrencyUnit varchar(10),
+  ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MinOrderValue numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderTypes (OrderType integer PRIMARY KEY, TypeDesc varchar(100), MenuPosition integer NOT NULL DEFAULT 0,
+  Edition integer NOT NULL DEFAULT 0, WarehouseStock integer NOT NULL DEFAULT 0, IsBlanketOrder smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrders (OrderID integer PRIMARY KEY, OrderNumber varchar(50), OrderType integer NOT NULL DEFAULT 0, OrderTypeDesc varchar(100),
+  SupplierID integer NOT NULL DEFAULT 0, SupplierNumber varchar(50), Matchcode varchar(100), Taxation integer NOT NULL DEFAULT 0, CurrUnit varchar(10),
+  CurrRate numeric(19,8) NOT NULL DEFAULT 1, OrderDate timestamp, BookingDate timestamp, DeliveryDate timestamp, DivisionNr integer NOT NULL DEFAULT 0,
+  UserName varchar(50), ProjectID integer NOT NULL DEFAULT 0, DefaultWarehouse integer NOT NULL DEFAULT 0, ReferenceText varchar(255),
+  ReferenceOrderID integer NOT NULL DEFAULT 0, ReferenceOrderNumber varchar(50), ApprovalID integer NOT NULL DEFAULT 0, ApprovalLevelID integer NOT NULL DEFAULT 0,
+  OrderSum numeric(19,4) NOT NULL DEFAULT 0, TaxSum numeric(19,4) NOT NULL DEFAULT 0, OrderSumGross numeric(19,4) NOT NULL DEFAULT 0,
+  OrderCompleted smallint NOT NULL DEFAULT 0, MemoText text);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderPos (OrderPosID integer PRIMARY KEY, OrderID integer NOT NULL DEFAULT 0, PosIndex integer NOT NULL DEFAULT 0,
+  PosNumber varchar(20), PosType integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0, ProductNumber varchar(100), Name1 varchar(255), Name2 varchar(255),
+  PurchaseNumber varchar(100), PosText text, Quantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50),
+  BaseUnit varchar(50), UnitConversion numeric(19,8) NOT NULL DEFAULT 1, Price numeric(19,4) NOT NULL DEFAULT 0, PriceUnit numeric(19,4) NOT NULL DEFAULT 0,
+  Discount numeric(19,4) NOT NULL DEFAULT 0, PosTotal numeric(19,4) NOT NULL DEFAULT 0, TaxKey integer NOT NULL DEFAULT 0, DeliveryDate timestamp,
+  ProjectID integer NOT NULL DEFAULT 0, ReferencePosID integer NOT NULL DEFAULT 0, MainPosID integer NOT NULL DEFAULT 0, PPSOrderID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVar (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  BaseQuantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosRef (OrderPosID integer, ReferenceID integer NOT NULL DEFAULT 0, ReferenceType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderTax (OrderID integer, TaxKey integer NOT NULL DEFAULT 0, TaxRate numeric(19,4) NOT NULL DEFAULT 0,
+  NetAmount numeric(19,4) NOT NULL DEFAULT 0, TaxAmount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (OrderID, TaxKey));
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderPayments (OrderID integer, PaymentCondition integer NOT NULL DEFAULT 0, CreditCard varchar(50));
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderApprovals (ApprovalID integer PRIMARY KEY, MinOrderSum numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderApprovalLevels (ApprovalID integer, LevelID integer, PRIMARY KEY (ApprovalID, LevelID));
+CREATE TABLE IF NOT EXISTS tsTempDispoProductPlanning (OrderPosID integer, ProductID integer, BaseQuantity numeric(19,4), UserName varchar(50));
+CREATE TABLE IF NOT EXISTS tdProductSuppliers (ProductID integer, SupplierID integer, Price numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0,
+  PRIMARY KEY (ProductID, SupplierID));
+-- Purchase proposals
+CREATE TABLE IF NOT EXISTS tdPurchaseProposalBatches (BatchID integer PRIMARY KEY, BatchDesc varchar(100), BatchType integer NOT NULL DEFAULT 0,
+  ReferenceID integer NOT NULL DEFAULT 0, UserName varchar(50), DivisionNr integer NOT NULL DEFAULT 0, Completed smallint NOT NULL DEFAULT 0, CreationDate timestamp);
+CREATE TABLE IF NOT EXISTS tdPurchaseProposals (ProposalID integer PRIMARY KEY, BatchID integer NOT NULL DEFAULT 0, SupplierID integer, ProductID integer NOT NULL DEFAULT 0,
+  ProcessDate timestamp, DeliveryDate timestamp, ProcurementTime integer NOT NULL DEFAULT 0, BlanketOrderProductPosID integer NOT NULL DEFAULT 0,
+  BlanketOrderProductID integer NOT NULL DEFAULT 0, HasVariants smallint NOT NULL DEFAULT 0, Unit varchar(50), Price numeric(19,4) NOT NULL DEFAULT 0,
+  CurrUnit varchar(10), Discount numeric(19,4) NOT NULL DEFAULT 0, PriceUnit numeric(19,4) NOT NULL DEFAULT 0, ProductPurchaseNumber varchar(100),
+  ProductPurchaseName1 varchar(255), ProductPurchaseName2 varchar(255), ProductPosText text, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  BaseQuantityNeeded numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPurchaseProposalVariants (ProposalID integer, VariantID integer NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPurchaseProposalReferences (ProposalID integer, ReferenceType integer NOT NULL DEFAULT 0, ReferenceID integer NOT NULL DEFAULT 0);
+-- CreationDate is text: the proposal run writes it as a T-SQL date string in an INSERT ... SELECT
+-- DISTINCT, where PostgreSQL types the literal as text (SQL Server converts it).
+CREATE TABLE IF NOT EXISTS tdPurchaseProposalOrders (BatchID integer, OrderID integer, CreationDate varchar(30), UserName varchar(50), OrderBatchID integer);
+CREATE TABLE IF NOT EXISTS tdPurchaseProposalOrderBatches (OrderBatchID integer PRIMARY KEY, CreationDate timestamp, UserName varchar(50), BatchDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdProductionProposals (ProposalID integer PRIMARY KEY, ProductID integer NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, ProposalText varchar(255), UserName varchar(50), CreationDate timestamp);
+CREATE TABLE IF NOT EXISTS tdBasicProductionOrders (OrderID integer PRIMARY KEY, BPOrderNumber varchar(50), ProductID integer NOT NULL DEFAULT 0,
+  VariantID integer NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, ResultBaseQuantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, MemoText text, DeliveryDate timestamp, DivisionNr integer NOT NULL DEFAULT 0, IsCompleted smallint NOT NULL DEFAULT 0);
+INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc) VALUES (1, 'Bestellung'), (3, 'Lieferung') ON CONFLICT DO NOTHING;
+INSERT INTO tdSuppliers (SupplierID, SupplierNumber, Matchcode, CurrencyUnit, Taxation, MinOrderValue) VALUES
+  (9661, '70001', 'Stahlhandel', 'EUR', 96, 0), (9662, '70002', 'Kleinlieferant', 'EUR', 96, 500) ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, Taxation) VALUES (9651, 'P-9651', 'Welle', 'Stk', 96), (9652, 'P-9652', 'Baugruppe', 'Stk', 96),
+  (9653, 'P-9653', 'Blech', 'kg', 96) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductSuppliers (ProductID, SupplierID, Price, Discount) VALUES (9653, 9661, 4.5, 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseProposalBatches (BatchID, BatchDesc, BatchType, UserName) VALUES (9671, 'Dispo 1', 1, 'ADM'), (9672, 'Dispo 2', 1, 'ADM');
+INSERT INTO tdPurchaseProposals (ProposalID, BatchID, SupplierID, ProductID, DeliveryDate, Unit, Price, CurrUnit, Discount, BaseQuantity, BaseQuantityNeeded) VALUES
+  (967101, 9671, 9661, 9653, '2026-04-01', 'kg', 4.5, 'EUR', 10, 40, 40),
+  (967102, 9671, 9661, 9651, '2026-04-01', 'Stk', 12, 'EUR', 0, 5, 5),
+  (967201, 9672, 9662, 9651, '2026-04-01', 'Stk', 12, 'EUR', 0, 3, 3);
+-- ---------------------------------------------------------------------------------------------
+-- 063 FrontendApp.ASPImport: the product import's runs, templates, error and duplicate lines and
+-- the master data it created; the product columns an import writes
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdBaseImports (ImportID integer PRIMARY KEY, ImportType varchar(50), ImportName varchar(60), ImportDesc varchar(255),
+  UserInitials varchar(50), ImportDate timestamp, ImportEndDate timestamp);
+CREATE TABLE IF NOT EXISTS tdBaseImportTemplates (TemplateID integer PRIMARY KEY, ImportType varchar(50), TemplateName varchar(100), TemplateData text);
+CREATE TABLE IF NOT EXISTS tdBaseImportErrorLines (ImportErrorID integer PRIMARY KEY, ImportID integer, ImportLine text, Description varchar(100));
+CREATE TABLE IF NOT EXISTS tdBaseImportDuplicateLines (ID integer PRIMARY KEY, ImportID integer, ImportLine text, Description varchar(100));
+CREATE TABLE IF NOT EXISTS tdBaseImportBaseDataCreated (ImportDataID integer PRIMARY KEY, ImportID integer, Entity varchar(100), KeyName varchar(255),
+  KeyDisplay varchar(255));
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS FromImport integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS FromImportUpdated integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
+  ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+-- ---------------------------------------------------------------------------------------------
+-- 142 Sales.Contracts: contracts with their cancellation rules (NextCancelDates)
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractCancel (CancelID integer PRIMARY KEY, CancelDesc varchar(100), CancelType integer NOT NULL DEFAULT 0,
+  CancelIntervalls integer NOT NULL DEFAULT 0, CancelRangeTyp integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOrderContracts (ContractID integer PRIMARY KEY, Active smallint NOT NULL DEFAULT -1, IsCanceled smallint NOT NULL DEFAULT 0,
+  CancelID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, NextCancelDate timestamp);
+
+-- ---------------------------------------------------------------------------------------------
+-- 144 BusinessTasks.Sales.Orders (with 151 stock sessions, 153 reservations, 104 CRM marketing,
+-- 105 CRM sales, 045 coupons in its assembly), 046 commissions, 149 inventory: order types,
+-- orders and positions with taxes, payments and state log, coupons, reservations, stock
+-- sessions, inventories; the handlers and server processes joined by their rows
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdSalesOrderTypes (OrderType integer PRIMARY KEY, TypeDesc varchar(100), TypeInitials varchar(10),
+  TypePrintDesc varchar(100), NumberRange varchar(50), Fincancials integer NOT NULL DEFAULT 0, IsOffer smallint NOT NULL DEFAULT 0,
+  IsBlanketOrder smallint NOT NULL DEFAULT 0, InitialOrder smallint NOT NULL DEFAULT 0, CreateInDialog smallint NOT NULL DEFAULT -1,
+  CurrRateRefresh smallint NOT NULL DEFAULT 0, DefaultState integer NOT NULL DEFAULT 0, DirectPayment smallint NOT NULL DEFAULT 0,
+  MenuPosition integer NOT NULL DEFAULT 0, PlanningOperation integer NOT NULL DEFAULT 0, QuantityStat integer NOT NULL DEFAULT 0,
+  RevenueStat integer NOT NULL DEFAULT 0, SetCompleted smallint NOT NULL DEFAULT 0, ShowPrices smallint NOT NULL DEFAULT -1,
+  StateInput integer NOT NULL DEFAULT 0, StateOutput integer NOT NULL DEFAULT 0, Validity integer NOT NULL DEFAULT 0,
+  ValuationPriceRefresh smallint NOT NULL DEFAULT 0, ValuationPriceType integer NOT NULL DEFAULT 0, WarehouseStock integer NOT NULL DEFAULT 0,
+  CheckSerialCharge smallint NOT NULL DEFAULT 0, CommissionType integer NOT NULL DEFAULT 0, DefaultWarehouse integer NOT NULL DEFAULT 0,
+  PaymentConditions smallint NOT NULL DEFAULT 0, SaveVersions smallint NOT NULL DEFAULT 0,
+  TransformOrderDefaultWarehouse smallint NOT NULL DEFAULT 0, CloseProjectPerProjectState smallint NOT NULL DEFAULT 0);
+INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, Fincancials, IsOffer, WarehouseStock) VALUES
+  (1, 'Angebot', 'AN', 'SalesOffer', 0, -1, 0), (2, 'Auftrag', 'AB', 'SalesOrder', 0, 0, 0),
+  (3, 'Lieferschein', 'LS', 'SalesDelivery', 0, 0, -1), (4, 'Rechnung', 'RE', 'SalesInvoice', 1, 0, 0)
+  ON CONFLICT (OrderType) DO NOTHING;
+ALTER TABLE tdSalesOrderTypes ADD COLUMN IF NOT EXISTS ShowDeliveryDate smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderPriceList integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS OrderDiscountList integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdOrderTextDefaults (OrderType integer, IsSales smallint NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0,
+  Language varchar(10), HeaderText text, FooterText text);
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS EUVATNumber varchar(50), ADD COLUMN IF NOT EXISTS TourID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesDistrictID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DeliveryCondition varchar(50),
+  ADD COLUMN IF NOT EXISTS ShipmentCondition varchar(50), ADD COLUMN IF NOT EXISTS CostCenter integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CostObjective integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS RevenueCode integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS InvoiceTo integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CentralTransactor integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PartDelivery smallint NOT NULL DEFAULT -1, ADD COLUMN IF NOT EXISTS DefaultWarehouse integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Division integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BuyerReference varchar(100);
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Language varchar(10), ADD COLUMN IF NOT EXISTS POBox varchar(50),
+  ADD COLUMN IF NOT EXISTS POPostalCode varchar(20), ADD COLUMN IF NOT EXISTS POCity varchar(100),
+  ADD COLUMN IF NOT EXISTS IsPrivateAddress smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddrTitle varchar(50),
+  ADD COLUMN IF NOT EXISTS AddrContactTitle varchar(50);
+INSERT INTO tdAddresses (AddressID, Name1, Country, Matchcode) VALUES (9470, 'Kunde 9470', 'DE', 'KUNDE9470') ON CONFLICT (AddressID) DO NOTHING;
+UPDATE tdCustomers SET AddressID = 9470, CustomerNumber = 'K-9470' WHERE CustomerID = 9470;
+CREATE TABLE IF NOT EXISTS tdCustomerOrderTexts (CustomerID integer, OrderType integer, HeaderText text, FooterText text);
+CREATE TABLE IF NOT EXISTS tdCustomerDivisionData (CustomerID integer, DivisionNr integer, PaymentCondition integer NOT NULL DEFAULT 0,
+  DeliveryCondition varchar(50), ShipmentCondition varchar(50), PRIMARY KEY (CustomerID, DivisionNr));
+CREATE TABLE IF NOT EXISTS tdCustomerGroupDivisionData (CustomerGroup varchar(50), DivisionNr integer, PaymentCondition integer NOT NULL DEFAULT 0,
+  DeliveryCondition varchar(50), ShipmentCondition varchar(50), PRIMARY KEY (CustomerGroup, DivisionNr));
+CREATE TABLE IF NOT EXISTS tdSalesOrderStates (StateID integer PRIMARY KEY, StateDesc varchar(100), DefaultState smallint NOT NULL DEFAULT 0,
+  TransferAccounting smallint NOT NULL DEFAULT 0, ProductPlanningLock smallint NOT NULL DEFAULT 0);
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS DefaultPaymentAddress integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DefaultShipmentAddress integer NOT NULL DEFAULT 0;
+ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50);
+CREATE TABLE IF NOT EXISTS tdOrderTypeContacts (AddressID integer, ContactID integer, TypeID integer NOT NULL DEFAULT 0, OrderTypeID integer);
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS ContactName varchar(100);
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS ContactName varchar(100), ADD COLUMN IF NOT EXISTS CompanyStreet varchar(100),
+  ADD COLUMN IF NOT EXISTS CompanyCountry varchar(10), ADD COLUMN IF NOT EXISTS CompanyPostalCode varchar(20),
+  ADD COLUMN IF NOT EXISTS CompanyCity varchar(100), ADD COLUMN IF NOT EXISTS Street varchar(100), ADD COLUMN IF NOT EXISTS Street2 varchar(100),
+  ADD COLUMN IF NOT EXISTS Country varchar(10), ADD COLUMN IF NOT EXISTS PostalCode varchar(20), ADD COLUMN IF NOT EXISTS City varchar(100);
+ALTER TABLE tdDivisions ADD COLUMN IF NOT EXISTS CostCenter integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DivisionInitials varchar(10),
+  ADD COLUMN IF NOT EXISTS DivisionTemplateCustomer integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdCustomerSalesOrderStates (CustomerID integer, OrderType integer, OrderState integer NOT NULL DEFAULT 0,
+  InvoiceTo smallint NOT NULL DEFAULT 0, CentralTransactor smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCentralTransactors (TransactorID integer PRIMARY KEY, TransactorCustomerID integer NOT NULL DEFAULT 0);
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ConsumptionUnit varchar(50), ADD COLUMN IF NOT EXISTS CostCenter integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CostObjective integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS GetsCommission smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS HideCombinationPart smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsInternalPos smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS IsManual smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ManufacturerNumber varchar(100),
+  ADD COLUMN IF NOT EXISTS MarketingScore integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS NoTurnover smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS NotCashDiscountable smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PriceBaseUnit varchar(50),
+  ADD COLUMN IF NOT EXISTS PriceBaseUnitConversion numeric(19,6) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PriceUnit numeric(19,4) NOT NULL DEFAULT 1,
+  ADD COLUMN IF NOT EXISTS ProductNetWeight numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductWeight numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS QuantityFormula varchar(255), ADD COLUMN IF NOT EXISTS RevenueCode integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesAccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SalesBundleQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesMinQuantity numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS UseForTimeInput smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS WeightUnit varchar(50);
+ALTER TABLE tdProductCustomers ADD COLUMN IF NOT EXISTS CustSalesMinQuantity numeric(19,4) NOT NULL DEFAULT 0;
+INSERT INTO tdProductGroups (ProductGroupName, ProductGroupTree) VALUES ('Waren', 'Waren') ON CONFLICT DO NOTHING;
+UPDATE tdProducts SET ProductGroup = 'Waren', Name1 = 'Artikel 9471', ProductType = 1 WHERE ProductID = 9471;
+ALTER TABLE tdProductTypes ADD COLUMN IF NOT EXISTS IsCombination smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsResourceList smallint NOT NULL DEFAULT 0;
+INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock) VALUES (1, 'Lagerartikel', -1) ON CONFLICT DO NOTHING;
+ALTER TABLE tdDocumentReferences ADD COLUMN IF NOT EXISTS IsMainPicture smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddToSalesOrder smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsDocumentReferenceTypes (TypeID integer PRIMARY KEY, EntityName varchar(100));
+ALTER TABLE tdDocuments ADD COLUMN IF NOT EXISTS DocumentGroup varchar(100);
+CREATE TABLE IF NOT EXISTS tdDocumentGroups (DocumentGroupName varchar(100) PRIMARY KEY, AddSalesOrderReference smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDocumentGroupsOrderConfig (ConfigID integer PRIMARY KEY, DocumentGroup varchar(100), OrderVariant integer NOT NULL DEFAULT 0, OrderType integer);
+ALTER TABLE tdProductCustomers ADD COLUMN IF NOT EXISTS Name1 varchar(255), ADD COLUMN IF NOT EXISTS Name2 varchar(255),
+  ADD COLUMN IF NOT EXISTS ReferenceNumber varchar(100), ADD COLUMN IF NOT EXISTS DescriptionText text;
+CREATE TABLE IF NOT EXISTS tdProductDesc (ProductID integer, Language varchar(10), Name1 varchar(255), Name2 varchar(255),
+  DescriptionText text, DimensionText text, PRIMARY KEY (ProductID, Language));
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS DutyRateNumber varchar(50), ADD COLUMN IF NOT EXISTS ERPAvailability integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PriceDecimals integer NOT NULL DEFAULT 2, ADD COLUMN IF NOT EXISTS ProcurementTime integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ProductStateText varchar(255), ADD COLUMN IF NOT EXISTS SalesValuationPriceFromStock smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdSalesOrderTypeDivisions (OrderType integer, DivisionNr integer, IsForbidden smallint NOT NULL DEFAULT 0,
+  TargetDivision integer NOT NULL DEFAULT 0, PRIMARY KEY (OrderType, DivisionNr));
+CREATE TABLE IF NOT EXISTS tdProductProducts (MainProductID integer, SubProductID integer, RelationType integer NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), IsQuantityFixed smallint NOT NULL DEFAULT 0, IsInternal smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdOrderNumberRanges (NumberRange varchar(50) PRIMARY KEY, NumberInitials varchar(20), DelimiterChar varchar(5),
+  IncludeDivision smallint NOT NULL DEFAULT 0, DigitsDivision integer NOT NULL DEFAULT 0, DigitsYear integer NOT NULL DEFAULT 4,
+  DigitsNumber integer NOT NULL DEFAULT 5, StartNumber integer NOT NULL DEFAULT 1, OrderNumberTemplate varchar(100));
+CREATE TABLE IF NOT EXISTS tdOrderNumberRangeNumbers (NumberRange varchar(50), FiscalYear integer, DivisionNr integer NOT NULL DEFAULT 0,
+  OrderNumber integer NOT NULL DEFAULT 0, PRIMARY KEY (NumberRange, FiscalYear, DivisionNr));
+-- The next number of a number range per year and division (SalesOrderMethods2.gsGetOrderNumber).
+CREATE OR REPLACE FUNCTION spwfGetNextNumberRangeNumber(sNumberRange varchar, lFiscalYear integer, lDivision integer, lStartNumber integer,
+  OUT lNumber integer) LANGUAGE sql AS $$
+  INSERT INTO tdOrderNumberRangeNumbers (NumberRange, FiscalYear, DivisionNr, OrderNumber) VALUES (sNumberRange, lFiscalYear, lDivision, GREATEST(lStartNumber, 1))
+  ON CONFLICT (NumberRange, FiscalYear, DivisionNr) DO UPDATE SET OrderNumber = tdOrderNumberRangeNumbers.OrderNumber + 1
+  RETURNING OrderNumber
+$$;
+INSERT INTO tdOrderNumberRanges (NumberRange, NumberInitials, DelimiterChar) VALUES ('SalesOffer', 'AN', '-'), ('SalesOrder', 'AB', '-'),
+  ('SalesDelivery', 'LS', '-'), ('SalesInvoice', 'RE', '-') ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdSalesOrders (OrderID integer PRIMARY KEY);
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS OrderNumber varchar(50), ADD COLUMN IF NOT EXISTS OrderType integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CustomerNumber varchar(50), ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS Name1 varchar(255),
+  ADD COLUMN IF NOT EXISTS OrderDate timestamp, ADD COLUMN IF NOT EXISTS BookingDate timestamp, ADD COLUMN IF NOT EXISTS BookingPeriod integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DeliveryDate timestamp, ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS CurrRate double precision NOT NULL DEFAULT 1,
+  ADD COLUMN IF NOT EXISTS PriceType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TaxEUCountry varchar(10), ADD COLUMN IF NOT EXISTS Language varchar(10), ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderSumGross numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TaxSum numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderState integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ManualOrderState integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderCompleted smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS OrderCompleted1 smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS InvoiceTo integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CentralTransactor integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PaymentConditions integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProjectID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS RepresentativeID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferenceOrderID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS IsProspect smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS FinalInvoiceAllPos smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS UserName varchar(50),
+  ADD COLUMN IF NOT EXISTS tmpXmlOrder text;
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS OrderPosIndex integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PosIndex integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PosType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductNumber varchar(100), ADD COLUMN IF NOT EXISTS Name1 varchar(255),
+  ADD COLUMN IF NOT EXISTS Name2 varchar(255), ADD COLUMN IF NOT EXISTS ProductGroup varchar(100), ADD COLUMN IF NOT EXISTS Unit varchar(50),
+  ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Price numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PriceS numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Discount numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DiscountS numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Turnover numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DeliveryDate timestamp, ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS InternalRevenue numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS InternalTurnover numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ValuationPrice numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MainPosID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ReferencePosID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CouponNumberID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CouponNumberIDSales integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CombinationsMark smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PosDeleted smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReservationPosID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdOrderStateLog (LogID integer PRIMARY KEY, AreaID integer NOT NULL DEFAULT 0, OrderID integer, LogDate timestamp,
+  UserName varchar(50), OrderState integer, ManualOrderState integer, ApprovalLevelID integer, ActionType integer, UserName2 varchar(50));
+ALTER TABLE tdPaymentConditions ADD COLUMN IF NOT EXISTS CollectionType varchar(50), ADD COLUMN IF NOT EXISTS CashDiscountPercent1 numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CashDiscountPercent2 numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountDuration1 integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CashDiscountDuration2 integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PaymentTarget integer NOT NULL DEFAULT 0;
+INSERT INTO tdPaymentConditions (ConditionID, ConditionDesc, PaymentTarget) VALUES (9470, '30 Tage netto', 30) ON CONFLICT DO NOTHING;
+UPDATE tdCustomers SET PaymentConditions = 9470 WHERE CustomerID = 9470;
+CREATE TABLE IF NOT EXISTS tdSalesOrderPayments (OrderID integer, PaymentID integer, ConditionID integer NOT NULL DEFAULT 0,
+  CollectionType varchar(50), CashDiscountPercent1 numeric(19,4) NOT NULL DEFAULT 0, CashDiscountPercent2 numeric(19,4) NOT NULL DEFAULT 0,
+  CashDiscountDuration1 integer NOT NULL DEFAULT 0, CashDiscountDuration2 integer NOT NULL DEFAULT 0, PaymentTarget integer NOT NULL DEFAULT 0,
+  IsDefault smallint NOT NULL DEFAULT 0, PaymentAmount numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOrderTaxes (OrderID integer, TaxKey integer, TaxRate numeric(19,4) NOT NULL DEFAULT 0,
+  TaxBase numeric(19,4) NOT NULL DEFAULT 0, TaxValue numeric(19,4) NOT NULL DEFAULT 0);
+ALTER TABLE tdBankData ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DefaultBank smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdPaymentConditions ADD COLUMN IF NOT EXISTS ValutaDays integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsSecRulePermissions (PermissionName varchar(100) PRIMARY KEY, PermissionDesc varchar(255), ValueDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tsSecRulePermissionUsers (PermissionName varchar(100), UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  CompareType integer NOT NULL DEFAULT 0, CompareValue varchar(255), DivisionNr integer NOT NULL DEFAULT 0, UserRight integer NOT NULL DEFAULT 0,
+  UserRightRead smallint NOT NULL DEFAULT 0, UserRightInsert smallint NOT NULL DEFAULT 0, UserRightUpdate smallint NOT NULL DEFAULT 0,
+  UserRightDelete smallint NOT NULL DEFAULT 0);
+ALTER TABLE tsSecRulePermissions ADD COLUMN IF NOT EXISTS ValueType integer NOT NULL DEFAULT 0;
+ALTER TABLE tsSecRulePermissionUsers ADD COLUMN IF NOT EXISTS CompareValue2 varchar(255);
+INSERT INTO tsSecRulePermissions (PermissionName, PermissionDesc, ValueType) VALUES ('SalesOrderSum', 'Belegsumme', 2) ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdSalesOrderAddresses (OrderID integer PRIMARY KEY, SAName1 varchar(255), SAName2 varchar(255), SAStreet varchar(255),
+  SAStreet2 varchar(255), SACountry varchar(10), SAPostalCode varchar(20), SACity varchar(100), SAContactID integer NOT NULL DEFAULT 0,
+  SAContactName varchar(255), PAName1 varchar(255), PAName2 varchar(255), PAStreet varchar(255), PAStreet2 varchar(255), PACountry varchar(10),
+  PAPostalCode varchar(20), PACity varchar(100), PAContactID integer NOT NULL DEFAULT 0, PAContactName varchar(255));
+CREATE TABLE IF NOT EXISTS tdSalesOrderAdditionalAddresses (OrderID integer, AddressType integer, AddressID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdAttributesAssignment (EntityID integer, RecordID integer, AttributeID integer, AttributeValue varchar(255));
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PosNumber varchar(20);
+CREATE TABLE IF NOT EXISTS tdSalesOrderPosCommissions (CommissionID integer PRIMARY KEY, OrderID integer, OrderPosID integer, RepresentativeID integer NOT NULL DEFAULT 0,
+  CommissionPercent numeric(19,4) NOT NULL DEFAULT 0, CommissionAmount numeric(19,4) NOT NULL DEFAULT 0, PaymentSum numeric(19,4) NOT NULL DEFAULT 0,
+  CustomerPaymentRate numeric(19,4) NOT NULL DEFAULT 0, PaymentBatchID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOrderPosCombinations (OrderPosCombID integer PRIMARY KEY, OrderID integer, OrderPosID integer, ProductID integer,
+  BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantityS numeric(19,4) NOT NULL DEFAULT 0, CombinationsMark smallint NOT NULL DEFAULT 0,
+  ConsumptionConversion numeric(19,6) NOT NULL DEFAULT 0, ConsumptionDecimals integer NOT NULL DEFAULT 0, ConsumptionUnit varchar(50),
+  HasMainVariants smallint NOT NULL DEFAULT 0, PPSCreated smallint NOT NULL DEFAULT 0, ReservationPosID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOrderPosSerialNumbers (OrderPosID integer, OrderID integer, VariantID integer NOT NULL DEFAULT 0, IdentGroup integer);
+CREATE TABLE IF NOT EXISTS tdSalesOrderPosCombVariants (OrderPosID integer, OrderPosCombID integer, VariantID integer NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOrderPosCombSerialNumbers (OrderPosID integer, OrderPosCombID integer, IdentGroup integer);
+CREATE TABLE IF NOT EXISTS tdSalesOrderMainPos (MainPositionID integer PRIMARY KEY, InitialOrderID integer, ProductID integer,
+  State1 numeric(19,4) NOT NULL DEFAULT 0, State2 numeric(19,4) NOT NULL DEFAULT 0, State3 numeric(19,4) NOT NULL DEFAULT 0,
+  Completed1 smallint NOT NULL DEFAULT 0, Completed2 smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdOrderPosTexts (OrderPosID integer, TextType integer NOT NULL DEFAULT 0, TextContent text);
+ALTER TABLE tdSalesOrderPosVariants ADD COLUMN IF NOT EXISTS OrderID integer, ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS StockSessionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
+  ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS ConsignmentWarehouse integer NOT NULL DEFAULT 0;
+-- The sales statistics that SalesStat books on a final save (StatID counted by the database).
+CREATE TABLE IF NOT EXISTS tdStatSalesDetail (StatID integer PRIMARY KEY);
+CREATE SEQUENCE IF NOT EXISTS tdStatSalesDetail_StatID;
+ALTER TABLE tdStatSalesDetail ALTER COLUMN StatID SET DEFAULT nextval('tdStatSalesDetail_StatID');
+ALTER TABLE tdStatSalesDetail ADD COLUMN IF NOT EXISTS OrderID integer, ADD COLUMN IF NOT EXISTS OrderPosID integer,
+  ADD COLUMN IF NOT EXISTS SalesDate timestamp, ADD COLUMN IF NOT EXISTS SalesPeriod integer, ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ProductID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS RepresentativeID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS CombinationsMark smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Turnover numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Revenue numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdStatSalesOrderHistory (OrderID integer, OrderNumber varchar(50), OrderType integer, CustomerID integer, ProjectID integer,
+  SalesDate timestamp, SalesPeriod integer, DivisionNr integer, OrderSum numeric(19,4) NOT NULL DEFAULT 0, TaxSum numeric(19,4) NOT NULL DEFAULT 0,
+  CurrencyUnit varchar(10));
+CREATE TABLE IF NOT EXISTS tdStatSalesOrderPosHistory (OrderID integer, OrderPosID integer, ProductID integer, PosDesc varchar(255),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), Price numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdOrderHistory (HistoryID integer PRIMARY KEY, OrderID integer, HistoryType integer NOT NULL DEFAULT 0,
+  UserName varchar(50), HistoryDate timestamp);
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CreditLimit numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS GetsCommission smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PrintGroupID integer NOT NULL DEFAULT 0;
+-- 149: inventories with their count positions.
+CREATE TABLE IF NOT EXISTS tdInventory (InventoryID integer PRIMARY KEY, InventoryDesc varchar(100), CountDate timestamp,
+  InventoryState integer NOT NULL DEFAULT 0, StockSessionID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdInventoryPos (PosID integer PRIMARY KEY, InventoryID integer, InventoryPosID integer, ProductID integer,
+  WarehouseID integer, FixVariantID integer NOT NULL DEFAULT 0, BalanceSystem numeric(19,4) NOT NULL DEFAULT 0, BalanceCount numeric(19,4),
+  BalanceCountBase numeric(19,4), AverageValue numeric(19,4), IsFastCounted smallint NOT NULL DEFAULT 0, InventoryUnit varchar(50), Unit varchar(50),
+  PriceClose numeric(19,4) NOT NULL DEFAULT 0, PriceOpen numeric(19,4) NOT NULL DEFAULT 0, Locked smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdInventoryPosVariant (PosID integer, PosVariantID integer, VariantID integer NOT NULL DEFAULT 0, BalanceCount numeric(19,4),
+  BalanceSystem numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdInventoryPosSerialNumbers (PosID integer, PosVariantID integer, IdentGroup integer, BalanceCount numeric(19,4));
+INSERT INTO tdInventory (InventoryID, InventoryDesc) VALUES (9490, 'Inventur 9490') ON CONFLICT DO NOTHING;
+-- The batch server processes: 151 stock sessions, 149 inventory close, 045 coupon numbers, 046
+-- customer payment rates of commissions.
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('ProcessStockSession', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Stock.StockMain.ProcessStockSession', 50),
+  ('InventoryClose', 'dorrador.BusinessTasks.Stock.StockInventory', 'dorrador.BusinessTasks.Stock.StockInventory.InventoryClose', 50),
+  ('CouponCreateProcess', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Sales.Coupons.CreateProcess', 50),
+  ('CheckPayments', 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CheckPayments', 50)
+  ON CONFLICT DO NOTHING;
+-- 006 WebPortal.Shop: the shop's data-source handlers (before-events of the portal's data sources).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('WebPortal', 'DataSourceClause', 1, 6, 4, 'dorrador.FrontendApp.WebPortal.Shop', 'dorrador.FrontendApp.WebPortal.Shop.DataSourceEvent'),
+  ('WebPortal', 'DataSourceGeneralClause', 1, 6, 4, 'dorrador.FrontendApp.WebPortal.Shop', 'dorrador.FrontendApp.WebPortal.Shop.CatalogDataSourceEvent'),
+  ('WebPortal', 'DataSourceOrder', 1, 6, 4, 'dorrador.FrontendApp.WebPortal.Shop', 'dorrador.FrontendApp.WebPortal.Shop.DataSourceOrder')
+  ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 137 StockInfo reports: the open target stocks (RptTargetStocksOpen) by its reporting name, with
+-- target stocks of two products in one warehouse (P-9371 above its target, P-9372 below).
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdStockTargetStocks (TargetStockID integer PRIMARY KEY, ProductID integer, WarehouseID integer,
+  VariantID integer NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0);
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('RptTargetStocksOpen', 'dorrador.BusinessTasks.Reporting.StockInfo', 'RptTargetStocksOpen', 'dorrador.BusinessTasks.Reporting.StockInfo.RptTargetStocksOpen'),
+  ('ProductAvailList', 'dorrador.BusinessTasks.Reporting.StockInfo', 'ProductAvailList', 'dorrador.BusinessTasks.Reporting.StockInfo.ProductAvailList') ON CONFLICT DO NOTHING;
+INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID) VALUES (9371, 'Z-Lager 9371', 0);
+INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, BaseUnit, BaseDecimals) VALUES (9371, 'P-9371', 'Schraube', 'Stk', 0), (9372, 'P-9372', 'Mutter', 'Stk', 0);
+INSERT INTO tdStockTargetStocks (TargetStockID, ProductID, WarehouseID, BaseQuantity) VALUES (9371, 9371, 9371, 10), (9372, 9372, 9371, 5);
+INSERT INTO tdStockMain (StockMainID, ProductID, Quantity, Unit) VALUES (9371, 9371, 12, 'Stk'), (9372, 9372, 2, 'Stk');
+INSERT INTO tdStockWarehouses (StockWarehouseID, StockMainID, WarehouseID, WarehouseQuantity, WarehouseUnit) VALUES (9371, 9371, 9371, 12, 'Stk'), (9372, 9372, 9371, 2, 'Stk');
+-- 045: coupons with their numbering and validity, the coupon numbers and their value ledger.
+ALTER TABLE tdCoupons ADD COLUMN IF NOT EXISTS NumberFormat varchar(50), ADD COLUMN IF NOT EXISTS StartNumber integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CalcMode integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CouponValue numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CouponValueFromSalesPos smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CurrUnit varchar(10),
+  ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MinPosSum numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS MultiUse integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PriceType integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ValidDays integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD COLUMN IF NOT EXISTS ValidTo timestamp,
+  ADD COLUMN IF NOT EXISTS IsPreSold smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdCouponNumbers (NumberID integer PRIMARY KEY, CouponID integer, CouponNumber varchar(50), CreationDate timestamp,
+  CouponUsed smallint NOT NULL DEFAULT 0, AddressID integer, ContactID integer, UseDate timestamp, SumAddedValue numeric(19,4) NOT NULL DEFAULT 0,
+  SumUsedValue numeric(19,4) NOT NULL DEFAULT 0, SumCurrentValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCouponNumberDetails (PosID integer PRIMARY KEY, NumberID integer, SourceType integer, SourceReference integer,
+  AddedValue numeric(19,4) NOT NULL DEFAULT 0, UsedValue numeric(19,4) NOT NULL DEFAULT 0, CreationDate timestamp);
+UPDATE tdCoupons SET NumberFormat = 'GS-#####', StartNumber = 1, CouponValue = 20 WHERE CouponID = 9611;
+-- 153: reservations (headers of an address or order) with their positions, variants and the stock assigned to them.
+CREATE TABLE IF NOT EXISTS tdStockReservations (ReservationID integer PRIMARY KEY, ReservationNumber varchar(50), SavedMode integer NOT NULL DEFAULT 0,
+  UserInitials varchar(50), AddressID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0, ShowReferenceID integer NOT NULL DEFAULT 0,
+  ShowReferenceEntityID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStockReservationPositions (ReservationPosID integer PRIMARY KEY, ReservationID integer, ReservationPosIndex integer NOT NULL DEFAULT 0,
+  ReservationPosNumber varchar(60), ProductID integer, VariantInfo text, ReservationUntil timestamp, DeliveryDate timestamp, Unit varchar(50),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, AssignedQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  RelReferenceID integer NOT NULL DEFAULT 0, RelReferenceEntityID integer NOT NULL DEFAULT 0, Completed smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStockReservationPositionVariants (ReservationPosID integer, MainVariantID integer NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, AssignedQuantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStockReservationPosAssignments (ReservationPosAssignID integer PRIMARY KEY, ReservationPosID integer,
+  StockWarehouseID integer, WarehouseID integer, MainVariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+ALTER TABLE tdStockReservations ADD COLUMN IF NOT EXISTS ChangeAvailable smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsCompleted smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdProductPlanning (PlanningID integer PRIMARY KEY, OrderPosID integer, PlanningType integer, DivisionNr integer NOT NULL DEFAULT 0,
+  ProductID integer, DeliveryDate timestamp, Quantity numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0, MainPosID integer NOT NULL DEFAULT 0,
+  AssignedQuantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStockReservationAssignStocks (ReservationPosAssignID integer, StockWarehouseID integer, QuantityAdded numeric(19,4) NOT NULL DEFAULT 0,
+  QuantityRemoved numeric(19,4) NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStockReservationPosAssignIdents (ReservationPosAssignID integer, IdentGroupID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+-- 119 blanket purchase orders: the agreement (its initial purchase order position per product) and
+-- its call-off lines; a call-off becomes an order of type 2 (PurchaseBlanket_OrderTypeOrder unset).
+CREATE TABLE IF NOT EXISTS tdBlanketPurchaseOrders (BlanketOrderID integer PRIMARY KEY, BlanketOrderNumber varchar(50), PurchaseOrderID integer NOT NULL DEFAULT 0,
+  OrderDateTo timestamp);
+CREATE TABLE IF NOT EXISTS tdBlanketPurchaseOrderProducts (BlanketOrderProductID integer PRIMARY KEY, BlanketOrderID integer NOT NULL DEFAULT 0,
+  ProductID integer NOT NULL DEFAULT 0, InitialPurchaseOrderPosID integer NOT NULL DEFAULT 0, UseNewPrice smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBlanketPurchaseOrderProductPos (ProductPosID integer PRIMARY KEY, BlanketOrderProductID integer NOT NULL DEFAULT 0,
+  BlanketOrderID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, DeliveryDate timestamp, MainPosID integer,
+  PurchaseOrderPosIDOrder integer, PurchaseOrderPosIDDelivery integer, ProductPosSource integer NOT NULL DEFAULT 0);
+INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, IsBlanketOrder) VALUES (2, 'Abrufbestellung', 0), (4, 'Rahmenbestellung', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Taxation, CurrUnit) VALUES (9681, 'R-9681', 4, 9661, '70001', 96, 'EUR');
+INSERT INTO tdPurchaseOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, PosType, ProductID, ProductNumber, Quantity, BaseQuantity, Unit, BaseUnit, Price, TaxKey) VALUES
+  (968101, 9681, 1, '1', 1, 9651, 'P-9651', 100, 100, 'Stk', 'Stk', 11, 1), (968102, 9681, 2, '2', 1, 9653, 'P-9653', 500, 500, 'kg', 'kg', 4, 1);
+INSERT INTO tdBlanketPurchaseOrders (BlanketOrderID, BlanketOrderNumber, PurchaseOrderID) VALUES (9681, 'R-9681', 9681);
+INSERT INTO tdBlanketPurchaseOrderProducts (BlanketOrderProductID, BlanketOrderID, ProductID, InitialPurchaseOrderPosID) VALUES (968101, 9681, 9651, 968101);
+INSERT INTO tdBlanketPurchaseOrderProductPos (ProductPosID, BlanketOrderProductID, BlanketOrderID, Quantity, DeliveryDate) VALUES (968111, 968101, 9681, 20, '2026-05-04');

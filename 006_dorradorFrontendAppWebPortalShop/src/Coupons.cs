@@ -1,4 +1,5 @@
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.FrontendApp.WebPortal.Base;
 using dorrador.BusinessTasks.Sales.Coupons;
 using dorrador.Sys.Tools;
@@ -126,7 +127,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
         {
             decimal cCouponValue;
             if (3 == DataMethods.glGetDBValue(oPortalInfo.oClientInfo, "MultiUse", "tdCouponNumbers INNER JOIN tdCoupons ON tdCoupons.CouponID=tdCouponNumbers.CouponID", "NumberID = " + lCouponNumberID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData))
-                cCouponValue = CouponNumberMethods.gcGetCurrentCouponNumberValue(oPortalInfo.oClientInfo, lCouponNumberID);
+                cCouponValue = CouponNumberMethods.gcGetCurrentCouponNumberValue(oPortalInfo.oClientInfo, lCouponNumberID, 0);
             else
                 cCouponValue = CouponMethods.gcGetCouponPrice(oPortalInfo.oClientInfo, lCouponNumberID, cPosSum, bNetPrices, lTaxKey, sCurrUnit);
 

@@ -1,6 +1,6 @@
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 
 namespace dorrador.BusinessTasks.Base.DataReorg

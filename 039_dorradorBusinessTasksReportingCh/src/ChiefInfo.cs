@@ -1661,14 +1661,14 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 			for (lRows = 0; lRows <= oXMLNodes.length - 1; lRows++)
 			{
 				XmlNode oXMLNode2;
-				oXMLNode = oXMLNodes.get_item(lRows);
+				oXMLNode = oXMLNodes[lRows];
 				oRowItem = new AspChartRow();
 				oChart.oRows.bAdd(oRowItem);
 
-				oXMLNode2 = oXMLNode.childNodes().get_item(0);
+				oXMLNode2 = oXMLNode.childNodes()[0];
 				if (oXMLNodes.length > 1)
 				{
-					oRowItem.sTranslatedDesc = oXMLNode2.text;
+					oRowItem.sDesc = oXMLNode2.text;
 				}
 				else
 				{
@@ -1677,7 +1677,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 
 				for (lCols = lStartCell; lCols <= oXMLNode.childNodes().length - 1; lCols++)
 				{
-					oXMLNode2 = oXMLNode.childNodes().get_item(lCols);
+					oXMLNode2 = oXMLNode.childNodes()[lCols];
 					if (oXMLNode2.text.bIsNullOrEmpty())
 						oRowItem.set_cValue(lCols - lStartCell, decimal.Zero);
 					else
@@ -1688,10 +1688,10 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 			oXMLNodes = oXMLDocument.documentElement.selectNodes("GraphLegend/Col");
 			for (lCols = 0; lCols <= oXMLNodes.length - 1; lCols++)
 			{
-				oXMLNode = oXMLNodes.get_item(lCols);
+				oXMLNode = oXMLNodes[lCols];
 				oColItem = new AspChartCol();
 				oChart.oCols.bAdd(oColItem);
-				oColItem.sTranslatedDesc = oXMLNode.text;
+				oColItem.sDesc = oXMLNode.text;
 			}
 
 			oChart.oStyle.bShowLegend = true;
@@ -1733,7 +1733,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 			bool bGroupStatTable = false;
 			bool bSets = false;
 
-			lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPAGE_GRID);
+			lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 
 			string sCompareValues = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", ""); // Keine = 0, Periode = 1, Plan = 2
 
@@ -3071,7 +3071,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 				}
 			}
 
-			lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPAGE_GRID);
+			lPageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
 			rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sQry);
 
 			lRow = 0;

@@ -12,7 +12,7 @@ using static dorrador.Sys.Tools.StringFunctions;
 using static dorrador.Sys.Data.Extensions;
 using static dorrador.Sys.Main.Currencies;
 using static dorrador.Sys.Main.Dictionary;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 {
@@ -98,16 +98,16 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 			if(lShowMode<0 || lShowMode>5)
 				lShowMode=lShowModeCustomers;
 			bCompareValues=oDynParams.get_bProp("chkCompareValues", false);
-			oListView.oCols.oAddCol(saNrCols[lShowMode], saNrHeaders[lShowMode], "100", wfEnumDataTypes.Text, wfEnumAligns.Left, false);
-			oCol=oListView.oCols.oAddCol("cmdEntity", "", "20", wfEnumDataTypes.Text, wfEnumAligns.Center, false);
-			oCol.lType=wfEnumAspListViewColTypes.Menu;
+			oListView.oCols.oAddCol(saNrCols[lShowMode], saNrHeaders[lShowMode], "100", wfEnumDataTypes.wfDataTypeString, wfEnumAligns.wfAlignLeft, false);
+			oCol=oListView.oCols.oAddCol("cmdEntity", "", "20", wfEnumDataTypes.wfDataTypeString, wfEnumAligns.wfAlignCenter, false);
+			oCol.lType=wfEnumAspListViewColTypes.wfColTypeContextMenu;
 			oCol.sContextMenuName=saContextMenus[lShowMode];
 			oCol.bEntityContextMenu=true;
-			oListView.oCols.oAddCol(saNameCols[lShowMode], "Kurzbezeichnung", "*", wfEnumDataTypes.Text, wfEnumAligns.Left, false);
-			oListView.oCols.oAddCol("SumTurnover", "Umsatz", "80", wfEnumDataTypes.Currency, wfEnumAligns.Right, false);
+			oListView.oCols.oAddCol(saNameCols[lShowMode], "Kurzbezeichnung", "*", wfEnumDataTypes.wfDataTypeString, wfEnumAligns.wfAlignLeft, false);
+			oListView.oCols.oAddCol("SumTurnover", "Umsatz", "80", wfEnumDataTypes.wfDataTypeNumber, wfEnumAligns.wfAlignRight, false);
 			if(bCompareValues)
-				oListView.oCols.oAddCol("SumTurnoverPrev", "Vorjahr", "80", wfEnumDataTypes.Currency, wfEnumAligns.Right, false);
-			oListView.oCols.oAddCol("CurrUnit", "Wkz", "40", wfEnumDataTypes.Text, wfEnumAligns.Left, false);
+				oListView.oCols.oAddCol("SumTurnoverPrev", "Vorjahr", "80", wfEnumDataTypes.wfDataTypeNumber, wfEnumAligns.wfAlignRight, false);
+			oListView.oCols.oAddCol("CurrUnit", "Wkz", "40", wfEnumDataTypes.wfDataTypeString, wfEnumAligns.wfAlignLeft, false);
 			// Any value other than Number or Matchcode, including an empty one, sorts by turnover,
 			// highest first.
 			sOrderBy=oDynParams.get_sProp("cboOrder", "");
@@ -168,7 +168,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 			// because saColumns is the GROUP BY list.
 			sColumns=saGroupCols[lShowMode]+", "+saNrCols[lShowMode]+", "+saGroupCols[lShowMode]+", "
 				+saNameCols[lShowMode]+", "+sColumnsSales+sColumnsPrev
-				+" "+Extensions.gs2Sql(gsCurrUnitInternal(oClientInfo, -1))+" AS CurrUnit";
+				+" "+Sys.Data.Extensions.gs2Sql(gsCurrUnitInternal(oClientInfo, -1))+" AS CurrUnit";
 			sGroupBy=saColumns[lShowMode];
 			oRs=grsGetDBRecordsetPage(oClientInfo, oListView.lPage, oListView.lPageSize, sColumns,
 				sFrom, sClause, sGroupBy, sOrderBy, wfEnumDataSources.wfDataSourceData);

@@ -320,8 +320,8 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 			}
 			cCashDiscountAmount = Currencies.gcCurrRound(oClientInfo, cOpenItemAmount * cCashDiscountableFactor * cDiscount / 100, sCurrUnit);
 			cDebitAdviceAmount = cOpenItemAmount - cCashDiscountAmount;
-			cDebitAdviceAmountCurrency = Currencies.gcCurrConvert(oClientInfo, cDebitAdviceAmount, -1, sCurrUnit, 0, "", 0, true);
-			cCashDiscountAmountCurrency = Currencies.gcCurrConvert(oClientInfo, cCashDiscountAmount, -1, sCurrUnit, 0, "", 0, true);
+			cDebitAdviceAmountCurrency = Currencies.gcCurrConvert(oClientInfo, cDebitAdviceAmount, DateTime.Today, sCurrUnit, 0, "", 0, true);
+			cCashDiscountAmountCurrency = Currencies.gcCurrConvert(oClientInfo, cCashDiscountAmount, DateTime.Today, sCurrUnit, 0, "", 0, true);
 			int lPosID = DebitAdviceProposalTools.glAddOP(oClientInfo, lBatchID,
 				lItemID, 0,
 				oRs["CustomerID"].lValue, oParam.sDebitAdviceDesc,

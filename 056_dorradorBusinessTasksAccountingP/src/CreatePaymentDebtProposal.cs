@@ -261,13 +261,13 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 			decimal cPaymentNormalAmount = cPaymentAmount - cDiscount;
 
 			// The company-currency amounts are the ones counted against the batch limit.
-			decimal cPaymentNormalAmountCC = Currencies.gcCurrConvert(oClientInfo, cPaymentNormalAmount, -1, sCurrUnit, 0, "", 0, true);
-			decimal cDiscountCC = Currencies.gcCurrConvert(oClientInfo, cDiscount, -1, sCurrUnit, 0, "", 0, true);
+			decimal cPaymentNormalAmountCC = Currencies.gcCurrConvert(oClientInfo, cPaymentNormalAmount, DateTime.Today, sCurrUnit, 0, "", 0, true);
+			decimal cDiscountCC = Currencies.gcCurrConvert(oClientInfo, cDiscount, DateTime.Today, sCurrUnit, 0, "", 0, true);
 
 			int lPosID = glAddOP(oClientInfo, lBatchID, lOpenItemID, 0, rsOI["CustomerID"].lValue, oBatchParams.sPaymentDebtDesc, oBatchParams.sBookingText, "",
 				cPaymentNormalAmount, cDiscount,
 				cPaymentNormalAmountCC, cDiscountCC
-				, sCurrUnit
+				, sCurrUnit, 0, 0
 				);
 			if (lPosID != 0) // check
 			{

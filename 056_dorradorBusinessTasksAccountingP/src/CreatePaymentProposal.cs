@@ -131,10 +131,10 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                                                         + " (SELECT SupplierGroupName FROM tdSupplierGroups WHERE SupplierGroupTree LIKE " + (sGroupTree + "%").gs2Sql()
                                                         + "))");
                 else
-                    sClause = sClause.gsClauseAnd("s.SupplierID IN (SELECT SupplierID FROM tdSuppliers WHERE SupplierGroup " + oProposalParams.sSupplierGroup.gsStr2SqlClause() + ")", oProposalParams.sSupplierGroup.bIsNotNullOrEmpty());
+                    sClause = sClause.gsClauseAnd("s.SupplierID IN (SELECT SupplierID FROM tdSuppliers WHERE SupplierGroup " + DataTools.gsStr2SqlClause(oProposalParams.sSupplierGroup) + ")", oProposalParams.sSupplierGroup.bIsNotNullOrEmpty());
             }
             else
-                sClause = sClause.gsClauseAnd("s.SupplierID IN (SELECT supplierid FROM tdSuppliers WHERE SupplierGroup " + oProposalParams.sSupplierGroup.gsStr2SqlClause() + ")", oProposalParams.sSupplierGroup.bIsNotNullOrEmpty());
+                sClause = sClause.gsClauseAnd("s.SupplierID IN (SELECT supplierid FROM tdSuppliers WHERE SupplierGroup " + DataTools.gsStr2SqlClause(oProposalParams.sSupplierGroup) + ")", oProposalParams.sSupplierGroup.bIsNotNullOrEmpty());
             sClause = sClause.gsClauseAnd("oi.CurrUnit= " + oProposalParams.sCurrUnit.gsStr2Sql(), oProposalParams.sCurrUnit.bIsNotNullOrEmpty());
             sClause = sClause.gsClauseAnd("oi.CollectionType= " + oProposalParams.sCollectionType.gsStr2Sql(), oProposalParams.sCollectionType.bIsNotNullOrEmpty());
             sClause = sClause.gsClauseAnd("oi.Completed=0");
@@ -321,8 +321,8 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             cToPayAmount = cToPayAmount - cCashDiscountAmount;
 
             // Betrag in die Kurswährung umrechnen
-            decimal m_cConvertet = Currencies.gcCurrConvert(oClientInfo, cToPayAmount, -1, sCurrUnit, 0, "");
-            decimal m_cConvertetCashDiscount = Currencies.gcCurrConvert(oClientInfo, cCashDiscountAmount, -1, sCurrUnit, 0, "");
+            decimal m_cConvertet = Currencies.gcCurrConvert(oClientInfo, cToPayAmount, DateTime.Today, sCurrUnit, 0, "");
+            decimal m_cConvertetCashDiscount = Currencies.gcCurrConvert(oClientInfo, cCashDiscountAmount, DateTime.Today, sCurrUnit, 0, "");
 
             int lPosID = PaymentProposalTools.glAddOP(oClientInfo, lBatchID, lOpenItemID, 0,
                     orsItem["SupplierID"].lValue, oProposalParams.sAdviceDesc, oProposalParams.sBookingText, "",

@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 		{
          clsRptHeader oHeader = new clsRptHeader();
          // One column, left and top aligned, holding the whole cover sheet as a single HTML block.
-         oHeader.gAddItem("*", "", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.bLeftTop, "", 0);
+         oHeader.gAddItem("*", "", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.ALIGN_LEFT_TOP, "", 0);
          return oHeader;
 		}
 

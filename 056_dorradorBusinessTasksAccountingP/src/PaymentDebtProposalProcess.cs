@@ -105,7 +105,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal {
 				// Bank mode books against the house bank's impersonal account. Every other
 				// non-zero mode uses the cash transfer account. The INNER JOIN yields 0 when the
 				// referenced account row is missing.
-				if (lBookingMode == (int)BaseData.enPaymentDebtBookingModes.Bank) {
+				if (lBookingMode == 2) {
 					lImpAccountID = DataMethods.glGetDBValue(oClientInfo, "ImpersonalAccountID", "tdBankAccounts ba INNER JOIN tdImpersonalAccounts ia ON ia.AccountID=ba.ImpersonalAccountID", "BankAccountID=" + lBankAccountID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (lImpAccountID == 0) {
 						oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
@@ -127,7 +127,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal {
 				while (!oBatchPos.EOF) {
 					// With OpenItemNr numbering, each line's voucher is replaced by its own open
 					// item number.
-					if (PaymentDebtBaseData.lBookingNumberType(oClientInfo) == (int)BaseData.enDebitorBookingNumberTypes.OpenItemNr) sVoucher = DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + oBatchPos["OpenItemID"].lValue.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					if (PaymentDebtBaseData.lBookingNumberType(oClientInfo) == 1) sVoucher = DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + oBatchPos["OpenItemID"].lValue.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 					if (bAccounting) {
 						booked = OpenItemBooking.gbBookPaymentDebt(oClientInfo, //Sys-Kennung

@@ -65,7 +65,15 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             return true;
         }
 
-        public bool gbLoad(ClientInfo oClientInfo, int lOrderID)
+        public int lOrderID
+        {
+            get { return oMember.get_lProp("OrderID", 0); }
+        }
+
+        /// <summary>
+        /// Lädt den Vorgang; bOnlyHeader lässt Positionen, Steuersummen und Zahlungen aus.
+        /// </summary>
+        public bool gbLoad(ClientInfo oClientInfo, int lOrderID, bool bOnlyHeader = false)
         {
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString());
             if (rs.EOF)
@@ -75,6 +83,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             }
             gbNew(oClientInfo);
             DynamicObjectTools.gbInit(oMember, rs);
+            if (bOnlyHeader) return true;
 
             rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseOrderPos", "OrderID=" + lOrderID.ToString(), "", "PosIndex,OrderPosID");
             while (!rs.EOF)
@@ -164,6 +173,10 @@ namespace dorrador.BusinessTasks.Purchase.Orders
     {
         private DynamicObject moMember = null;
         public DynamicObject oMember { get { if (moMember == null) moMember = new DynamicObject(); return moMember; } }
+        public int lTaxKey { get { return oMember.get_lProp("TaxKey"); } set { oMember.set_Prop("TaxKey", value); } }
+        public decimal cTaxRate { get { return oMember.get_cProp("TaxRate"); } set { oMember.set_Prop("TaxRate", value); } }
+        public decimal cTaxBase { get { return oMember.get_cProp("NetAmount"); } set { oMember.set_Prop("NetAmount", value); } }
+        public decimal cTaxValue { get { return oMember.get_cProp("TaxAmount"); } set { oMember.set_Prop("TaxAmount", value); } }
     }
 
     public class PurchaseOrderPayment
@@ -228,7 +241,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
     public class PurchaseOrderMethods
     {
         /// <summary>
-        /// Setzt Lieferant, Lieferantennummer, Matchcode und Währung des Lieferanten.
+        /// Setzt Lieferant, Lieferantennummer, Matchcode, Währung und Steuerpflicht des Lieferanten.
         /// </summary>
         public static bool gbSetSupplier(ClientInfo oClientInfo, PurchaseOrder oOrder, int lSupplierID)
         {
@@ -239,11 +252,13 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             oOrder.oMember.set_Prop("Matchcode", rs.get_Item("Matchcode").sValue);
             if (DataTools.gbExistDBField(oClientInfo, "tdSuppliers", "CurrencyUnit") && rs.get_Item("CurrencyUnit").sValue != "")
                 oOrder.oMember.set_Prop("CurrUnit", rs.get_Item("CurrencyUnit").sValue);
+            if (DataTools.gbExistDBField(oClientInfo, "tdSuppliers", "Taxation"))
+                oOrder.oMember.set_Prop("Taxation", rs.get_Item("Taxation").lValue);
             return true;
         }
 
         /// <summary>
-        /// Rechnet Positionssummen, Steuersummen je Steuerschlüssel und die Vorgangssummen neu.
+        /// Rechnet Positionssummen, Steuersummen je Steuerschlüssel und die Vorgangssummen neu; gelöschte Positionen (PosDeleted) zählen nicht.
         /// </summary>
         public static bool gbRecalcOrder(ClientInfo oClientInfo, PurchaseOrder oOrder)
         {
@@ -251,8 +266,9 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             decimal cOrderSum = 0;
             foreach (PurchaseOrderPos oPos in oOrder.Positions)
             {
+                if (oPos.oMember.get_lProp("PosDeleted") != 0) continue;
                 decimal cPosTotal = DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Quantity") * oPos.oMember.get_cProp("Price") * (100 - oPos.oMember.get_cProp("Discount")) / 100, 2,
-                    DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal);
+                    DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness);
                 oPos.oMember.set_Prop("PosTotal", cPosTotal);
                 cOrderSum += cPosTotal;
 
@@ -272,7 +288,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             oOrder.Taxes = new PurchaseOrderItems();
             foreach (PurchaseOrderTax oTax in dicTax.Values)
             {
-                decimal cTax = DataTypeFunctions.gcRound(oTax.oMember.get_cProp("NetAmount") * oTax.oMember.get_cProp("TaxRate") / 100, 2, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal);
+                decimal cTax = DataTypeFunctions.gcRound(oTax.oMember.get_cProp("NetAmount") * oTax.oMember.get_cProp("TaxRate") / 100, 2, DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness);
                 oTax.oMember.set_Prop("TaxAmount", cTax);
                 cTaxSum += cTax;
                 oOrder.Taxes.Add(oTax);
@@ -320,7 +336,8 @@ namespace dorrador.BusinessTasks.Purchase.Orders
     public class PurchaseOrderMethods2
     {
         /// <summary>
-        /// Neuer Vorgang der Vorgangsart; sReferenceOrderID gibt den Vorgang an, aus dem er entsteht (Lieferant und Positionen werden übernommen).
+        /// Neuer Vorgang der Vorgangsart; sReferenceOrderID gibt den Vorgang an, aus dem er entsteht (Lieferant und Positionen werden übernommen,
+        /// jede Position mit ReferencePosID = ihrer Quellposition).
         /// </summary>
         public static PurchaseOrder goCreatePurchaseOrder(ClientInfo oClientInfo, int lOrderType, string sReferenceOrderID)
         {
@@ -338,7 +355,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 oOrder.oMember.set_Prop("UserName", oClientInfo.oClientProperties.sCurrentUser);
                 foreach (PurchaseOrderPos oPos in oOrder.Positions)
                 {
-                    oPos.oMember.set_Prop("ReferenceOrderPosID", oPos.oMember.get_lProp("OrderPosID"));
+                    oPos.oMember.set_Prop("ReferencePosID", oPos.oMember.get_lProp("OrderPosID"));
                     oPos.oMember.set_Prop("OrderPosID", 0);
                 }
             }
@@ -352,7 +369,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
     public class PurchaseOrderMethodsT
     {
         /// <summary>
-        /// Speichert Kopf, Positionen, Varianten, Referenzen und Steuersummen. Gibt die OrderID zurück, 0 bei Fehler
+        /// Speichert Kopf, Positionen (ohne die als gelöscht markierten), Varianten, Referenzen und Steuersummen. Gibt die OrderID zurück, 0 bei Fehler
         /// (Meldung in oMember "Message"). bComplete = false speichert den Vorgang als nicht abgeschlossen.
         /// Vor dem Speichern geht das Ereignis PurchaseOrder/Save an die Handler.
         /// </summary>
@@ -399,6 +416,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 int lPosIndex = 0;
                 foreach (PurchaseOrderPos oPos in oOrder.Positions)
                 {
+                    if (oPos.oMember.get_lProp("PosDeleted") != 0) continue;
                     lPosIndex++;
                     if (oPos.oMember.get_lProp("OrderPosID") == 0)
                         oPos.oMember.set_Prop("OrderPosID", RecordID.glGetNextRecordID(oClientInfo, "tdPurchaseOrderPos"));
@@ -467,13 +485,15 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             }
             oPos.oMember.set_Prop("ProductID", lProductID);
             oPos.oMember.set_Prop("ProductNumber", rs.get_Item("ProductNumber").sValue);
-            oPos.oMember.set_Prop("Name", rs.get_Item("Name").sValue);
+            oPos.oMember.set_Prop("Name1", rs.get_Item("Name1").sValue);
             oPos.oMember.set_Prop("Unit", rs.get_Item("BaseUnit").sValue);
             oPos.oMember.set_Prop("BaseUnit", rs.get_Item("BaseUnit").sValue);
             oPos.oMember.set_Prop("UnitConversion", 1m);
-            int lTaxGroup = Tax.glGetTaxGroup(oClientInfo, false, lProductID, 0, "");
+            int lTaxGroup = Tax.glGetTaxGroup(oClientInfo, false, lProductID, oOrder.oMember.get_lProp("Taxation"), "");
+            DateTime dtTaxDate = oOrder.oMember.get_dtProp("OrderDate");
+            if (!DataTypeFunctions.gbDate(dtTaxDate)) dtTaxDate = DateTime.Today;
             if (lTaxGroup != 0)
-                oPos.oMember.set_Prop("TaxKey", Tax.glGetTaxKey(oClientInfo, lTaxGroup, "", oOrder.oMember.get_dtProp("OrderDate", DateTime.Now)));
+                oPos.oMember.set_Prop("TaxKey", Tax.glGetTaxKey(oClientInfo, lTaxGroup, "", dtTaxDate));
             if (bWithPrice) gbRefreshProductPrice(oClientInfo, oOrder, oPos);
             return true;
         }

@@ -41,7 +41,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
 
             try
             {
-                lAddressID = DataTypeFunctions.glCInt(DataTools.gsGetRecordsetValue(rs, sDataField));
+                lAddressID = DataTypeFunctions.glCInt(SmartReportTools.DataTools.gsGetRecordsetValue(rs, sDataField));
             }
             catch
             {
@@ -65,7 +65,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
             {
 
                 string sDBFromDocuments = "tdDocumentReferences DR INNER JOIN tdDocuments D ON D.DocumentID=DR.DocumentID INNER JOIN tsDocumentTypes DT ON DT.DocumentTypeID=D.DocumentType";
-                int lDocumentID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, $"DR.DocumentID", sDBFromDocuments, $"DR.ReferenceID={lAddressID} AND DR.TypeID=1 AND DT.DocumentType='Image' AND DR.IsMainPicture = -1", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                int lDocumentID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, $"DR.DocumentID", sDBFromDocuments, $"DR.ReferenceID={lAddressID} AND DR.TypeID=1 AND DT.DocumentType='Image' AND DR.IsMainPicture = -1", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 string sLinkFileName = "";
                 bool bSSL = false;
                 if (StringFunctions.LCase(SysOptions.get_sOption("ForceDocumentsSSL", oClientInfo.sAppName)) == "true" || oClientInfo.bSSLRequest) bSSL = true;

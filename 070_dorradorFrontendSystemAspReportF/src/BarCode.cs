@@ -54,7 +54,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
                 }
             }
 
-            wfEnumBarCodeTypes enBarcodeType = wfEnumBarCodeTypes.CODE128;
+            wfEnumBarCodeTypes enBarcodeType = wfEnumBarCodeTypes.wfEnumBarCode39;
 
             if(this.oProps.get_lProp("BarcodeType", 0) > 0)
                 enBarcodeType = (wfEnumBarCodeTypes)this.oProps.get_lProp("BarcodeType", 0);

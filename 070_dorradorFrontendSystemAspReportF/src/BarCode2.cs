@@ -57,7 +57,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
                 int lDataSourceType = 0;
                 // spalten / oder tabellensektion
                 ReportSection oDataSection = null;
-                if (oSection.SectionType == wfReportSectionTypes.wlReportListHeaderSection || oSection.SectionType == wfReportSectionTypes.wlReportDataSection || oSection.SectionType == wfReportSectionTypes.wlReportDetailSection)
+                if (oSection.SectionType == wfReportSectionTypes.PositionHead || oSection.SectionType == wfReportSectionTypes.Position || oSection.SectionType == wfReportSectionTypes.PositionFoot)
                 {
                     oDataSection = oReport.ReportSections.Find(x => x.lSectionID == oSection.lParentSectionID);
                     if (oDataSection != null)
@@ -103,7 +103,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
                     {
                         try
                         {
-                            sFixValue = DataTools.gsGetRecordsetValue(rs, sBarCodeField);
+                            sFixValue = SmartReportTools.DataTools.gsGetRecordsetValue(rs, sBarCodeField);
                         }
                         catch
                         {
@@ -119,7 +119,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
                     if (!string.IsNullOrEmpty(sDataCode))
                     {
                         bool bError = false;
-                        sFixValue =  DataTools.gsGetDataCodeValue(oClientInfo, sDataCode, ref bError, oDataSection.sDataSourceInfo, oDataSection, rs);
+                        sFixValue =  SmartReportTools.DataTools.gsGetDataCodeValue(oClientInfo, sDataCode, ref bError, oDataSection.sDataSourceInfo, oDataSection, rs);
 
                     }
 
@@ -205,7 +205,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
             if (!string.IsNullOrWhiteSpace(sBordercolor)) oSet.BorderColor = ColorTranslator.FromHtml(sBordercolor);
 
             BarCodeGenerator generator = new BarCodeGenerator(oSet);
-            Image img = null;
+            System.Drawing.Image img = null;
 
             osReport.bAppend("<div ");
             osReport.bAppend(" id=\"" + lFieldID + "\" ");

@@ -54,7 +54,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
             if (oSection.lParentSectionID > 0) oSec = oReport.ReportSections.Find(x => x.lSectionID == oSection.lParentSectionID);
             else oSec = oReport.ReportSections.Find(x => x.bIsMainDataSource);
            
-            sValue = DataTools.gsGetDataCodeValue(oClientInfo, sDataCode, ref bError, sDataSource, oSec, oReport.sPrintLanguage, rs);
+            sValue = SmartReportTools.DataTools.gsGetDataCodeValue(oClientInfo, sDataCode, ref bError, sDataSource, oSec, oReport.sPrintLanguage, rs);
 
             if (oProps.get_bProp("Translate") && !bError) sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, sValue, oReport.sPrintLanguage);
 
@@ -108,10 +108,10 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
 
                     Recordset oRecordset = new Recordset();
                     string sDefaultFieldname = "wfDummyFieldNameDCFormatN";
-                    oRecordset.AddField(new Field(oRecordset, -1, sDefaultFieldname, (sValue.Length + 1), DataTypeFunctions.wfEnumDataTypes.wlString));
+                    oRecordset.AddField(new Field(oRecordset, -1, sDefaultFieldname, (sValue.Length + 1), DataTypeFunctions.wfEnumDataTypes.wfDataTypeString));
                     oRecordset.AddNew();
                     oRecordset[sDefaultFieldname].Value = sValue;
-                    sValue = DataTools.gsFormatPlaceholderValue(oClientInfo, oRecordset, sDefaultFieldname + "," + lFormatNumber.ToString(), oSection);
+                    sValue = SmartReportTools.DataTools.gsFormatPlaceholderValue(oClientInfo, oRecordset, sDefaultFieldname + "," + lFormatNumber.ToString(), oSection);
 
                 }
 

@@ -26,7 +26,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
 
 			string sDataSource = "";
 			int lDataSourceType = 0;
-			if (this.oSection.SectionType == AspReports.wfReportSectionTypes.Detail || this.oSection.SectionType == AspReports.wfReportSectionTypes.PageHeader || this.oSection.SectionType == AspReports.wfReportSectionTypes.PageFooter)
+			if (this.oSection.SectionType == AspReports.wfReportSectionTypes.Position || this.oSection.SectionType == AspReports.wfReportSectionTypes.PageHeader || this.oSection.SectionType == AspReports.wfReportSectionTypes.PageFooter)
 			{
 				var parentSection = this.oReport.ReportSections.Find(x => x.lSectionID == oSection.lParentSectionID);
 				if (parentSection != null)
@@ -116,7 +116,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
 			{
 				try
 				{
-					sValue = Sys.Tools.DataTypeFunctions.gdtCDate(sValue).Format(sDateFormat);
+					sValue = Sys.Tools.DataTypeFunctions.gdtCDate(sValue).ToString(sDateFormat);
 				}
 				catch
 				{
@@ -131,7 +131,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
 				oFormatRs.AddField(new Field(oFormatRs, -1, sDataField, (int)(sValue.Length + 1), Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfText));
 				oFormatRs.AddNew();
 				oFormatRs[sDataField].Value = sValue;
-				sValue = DataTools.gsFormatPlaceholderValue(oClientInfo, oFormatRs, sDataField + "," + iNumberFormat.ToString(), oSection);
+				sValue = AspReports.SmartReportTools.DataTools.gsFormatPlaceholderValue(oClientInfo, oFormatRs, sDataField + "," + iNumberFormat.ToString(), oSection);
 			}
 
             int encodingType = this.oProps.get_lProp("EncodingType", 0);

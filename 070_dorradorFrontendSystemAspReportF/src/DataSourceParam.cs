@@ -38,7 +38,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
 				oFormatRs.AddField(new Field(oFormatRs, -1, sParamName, (int)(sValue.Length + 1), Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfText));
 				oFormatRs.AddNew();
 				oFormatRs[sParamName].Value = sValue;
-				sValue = DataTools.gsFormatPlaceholderValue(oClientInfo, oFormatRs, sParamName + "," + iNumberFormat.ToString(), oSection);
+				sValue = AspReports.SmartReportTools.DataTools.gsFormatPlaceholderValue(oClientInfo, oFormatRs, sParamName + "," + iNumberFormat.ToString(), oSection);
 			}
 
 			osReport.bAppend(sValue);

@@ -27,8 +27,8 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
 			string sDesc = string.Empty;
 			try
 			{
-				if (!string.IsNullOrEmpty(sDataFieldEntityID)) sEntityID = DataTools.gsGetRecordsetValue(rs,sDataFieldEntityID);
-				sRecordID = DataTools.gsGetRecordsetValue(rs,sDataFieldRecordID);
+				if (!string.IsNullOrEmpty(sDataFieldEntityID)) sEntityID = AspReports.SmartReportTools.DataTools.gsGetRecordsetValue(rs,sDataFieldEntityID);
+				sRecordID = AspReports.SmartReportTools.DataTools.gsGetRecordsetValue(rs,sDataFieldRecordID);
 			}
 			catch
 			{
@@ -48,7 +48,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
 				}
 				else if (!string.IsNullOrEmpty(sEntityID))
 				{
-					if (sEntityID.IsNumeric()) sDesc = Entities.gsGetEntityDesc(oClientInfo,sEntityID.glCInt(),sRecordID,descType);
+					if (sEntityID.IsNumeric()) sDesc = Entities.gsGetEntityDesc(oClientInfo,Entities.gsGetEntityName(oClientInfo,sEntityID.glCInt()),sRecordID,descType);
 					else sDesc = Entities.gsGetEntityDesc(oClientInfo,sEntityID,sRecordID,descType);
 				}
 			}

@@ -27,7 +27,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
                         Recordset oRs = new Recordset();
                         Field oField;
 
-                        oField = new Field(oRs, 0, "TypeIndex", 4, DataTypeFunctions.wfEnumDataTypes.wfLong);
+                        oField = new Field(oRs, 0, "TypeIndex", 4, DataTypeFunctions.wfEnumDataTypes.wfDataTypeInt);
                         oRs.AddField(oField);
 
                         oField = new Field(oRs, 1, "TypeName", 30, DataTypeFunctions.wfEnumDataTypes.wfText);

@@ -25,7 +25,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
       // image is drawn.
       try
       {
-        iProductID = DataTypeFunctions.glCInt(DataTools.gsGetRecordsetValue(rs, sProductID));
+        iProductID = DataTypeFunctions.glCInt(SmartReportTools.DataTools.gsGetRecordsetValue(rs, sProductID));
       }
       catch
       {

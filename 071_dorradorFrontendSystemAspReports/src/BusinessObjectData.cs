@@ -281,7 +281,7 @@ namespace dorrador.FrontendSystem.AspReports
 
             if (bResolveCombinations)
             {
-                dorrador.BusinessTasks.Sales.Orders.SalesOrderPosMethods.gbResolveCombinations(oClientInfo, oOrder);
+                dorrador.BusinessTasks.Sales.Orders.SalesOrderPosMethods.gbResolveCombinations(oClientInfo, oOrder, true);
             }
 
 
@@ -667,7 +667,7 @@ namespace dorrador.FrontendSystem.AspReports
             Recordset rsAttribs = DataMethods.grsGetDBRecordset(oClientInfo, "a.AttributeName", "tdAttributes a INNER JOIN tdAttributeTargets at ON a.AttributeName=at.AttributeName AND at.AttributeEntity=" + lEntityID.ToString(), "", "");
             while (!rsAttribs.EOF)
             {
-                Field fld = new Field(rs, -1, "Attribute_" + rsAttribs[0].sValue, 255);
+                Field fld = new Field(rs, -1, "Attribute_" + rsAttribs[0].sValue, 255, DataTypeFunctions.wfEnumDataTypes.wfDataTypeString);
                 rs.AddField(fld);
                 rsAttribs.MoveNext();
             }

@@ -2546,7 +2546,7 @@ namespace dorrador.FrontendSystem.AspReports
                     case "4":
                         string sBO = asDataSource[1];
 
-                        return BusinessObjectData.gbGetFields(oClientInfo, sBO, out sIDs, out sDescs);
+                        return BusinessObjectData.gbGetFields(oClientInfo, sBO, ref sIDs, ref sDescs);
                 }
 
                 return true;

@@ -25,7 +25,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 			int lOrderID = 0;
 			XmlNode orderID = sXmlOrderFormDoc.documentElement.selectSingleNode("txtOrderID");
 			if (orderID != null)
-				lOrderID = orderID.text.glCInt(0);
+				lOrderID = orderID.text.glCInt();
 
 			SalesOrder oOrder = new SalesOrder();
 
@@ -42,7 +42,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 						string[] aValues = infoCreditCard.text.Split(';');
 
 						if (aValues.Length >= 6)
-							oOrder.Payments.gbSetCreditCard(oClientInfo, aValues[0], aValues[1], aValues[2].glCInt(0), aValues[3], aValues[4], aValues[5]);
+							oOrder.Payments.gbSetCreditCard(oClientInfo, aValues[0], aValues[1], aValues[2].glCInt(), aValues[3], aValues[4], aValues[5]);
 					}
 				}
 			}
@@ -61,7 +61,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 					if (sProp == "OrderDate")
 					{
 						//übereinstimmung?
-						if (oOrder.oMember.dtProp("OrderDate") == oOrder.oMember.dtProp("BookingDate"))
+						if (oOrder.oMember.get_dtProp("OrderDate") == oOrder.oMember.get_dtProp("BookingDate"))
 							oOrder.oMember.set_Prop("BookingDate", orderNode.text);
 					}
 					oOrder.oMember.set_Prop(sProp, orderNode.text);
@@ -69,17 +69,17 @@ namespace dorrador.FrontendApp.AspSalesTools
 				else
 				{
 					sProp = orderNode.nodeName.Mid(6 + 1);
-					if (sProp.Right(3).UCase() == "EXT")
+					if (StringFunctions.Right(sProp, 3).UCase() == "EXT")
 						sProp = sProp.Left(sProp.Len() - 3);
-					int lOrderPosIndex = sProp.Mid(sProp.InStr(1, "_R") + 2).glCInt(0);
-					sProp = sProp.Left(sProp.InStr(1, "_R") - 1);
+					int lOrderPosIndex = sProp.Mid(sProp.InStr("_R") + 2).glCInt();
+					sProp = sProp.Left(sProp.InStr("_R") - 1);
 
 					int lAddProductID = 0, lAddPosType = 0, lOrderPosID = 0;
-					try { lAddProductID = sXmlOrderFormDoc.documentElement.selectSingleNode("txtPosProductID_R" + lOrderPosIndex.ToString()).text.glCInt(0); }
+					try { lAddProductID = sXmlOrderFormDoc.documentElement.selectSingleNode("txtPosProductID_R" + lOrderPosIndex.ToString()).text.glCInt(); }
 					catch { }
-					try { lAddPosType = sXmlOrderFormDoc.documentElement.selectSingleNode("txtPosPosType_R" + lOrderPosIndex.ToString()).text.glCInt(0); }
+					try { lAddPosType = sXmlOrderFormDoc.documentElement.selectSingleNode("txtPosPosType_R" + lOrderPosIndex.ToString()).text.glCInt(); }
 					catch { }
-					try { lOrderPosID = sXmlOrderFormDoc.documentElement.selectSingleNode("txtPosOrderPosID_R" + lOrderPosIndex.ToString()).text.glCInt(0); }
+					try { lOrderPosID = sXmlOrderFormDoc.documentElement.selectSingleNode("txtPosOrderPosID_R" + lOrderPosIndex.ToString()).text.glCInt(); }
 					catch { }
 
 
@@ -88,7 +88,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 						switch (sProp.UCase())
 						{
 							case "PRODUCT":
-								if (orderNode.nodeName.Right(3).UCase() == "EXT")
+								if (StringFunctions.Right(orderNode.nodeName, 3).UCase() == "EXT")
 									sProp = "ProductNumber";
 								else
 									sProp = "ProductID";
@@ -106,7 +106,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 						SalesOrderPos oOrderPos = null;
 						foreach (SalesOrderPos oOrderPos1 in oOrder.Positions)
 						{
-							if (oOrderPos1.oMember.lProp("OrderPosID") == lOrderPosID)
+							if (oOrderPos1.oMember.get_lProp("OrderPosID") == lOrderPosID)
 							{
 								bNew = true;
 								oOrderPos = oOrderPos1;
@@ -127,16 +127,16 @@ namespace dorrador.FrontendApp.AspSalesTools
 								DateTime dtDeliveryDate;
 
 								bool bKW = orderNode.text.Left(2).LCase() == "kw";
-								if (oOrder.oMember.bProp("ShowDeliveryWeek") == true && bKW == false)
+								if (oOrder.oMember.get_bProp("ShowDeliveryWeek") == true && bKW == false)
 								{
-									dtDeliveryDate = orderNode.text.gdtWeekToDate();
+									dtDeliveryDate = DataTypeFunctions.gdtWeekToDate(orderNode.text);
 								}
 								else
 								{
 									dtDeliveryDate = BaseNumberFormat.gdtCalcDateEx(oClientInfo, orderNode.text);
 								}
 
-								if (dtDeliveryDate != oOrderPos.oMember.dtProp("DeliveryDate"))
+								if (dtDeliveryDate != oOrderPos.oMember.get_dtProp("DeliveryDate"))
 									SalesOrderPosMethods.gbSetDeliveryDate(oClientInfo, oOrder, oOrderPos, dtDeliveryDate);
 							}
 							else if (sProp == "Price")
@@ -145,17 +145,17 @@ namespace dorrador.FrontendApp.AspSalesTools
 								//-> Umrechnung von % auf Wert
 								oOrderPos.oMember.set_Prop(sProp, orderNode.text);
 
-								if (orderNode.text.Right(1) == "%")
+								if (StringFunctions.Right(orderNode.text, 1) == "%")
 								{
 									SalesOrderType oOrderType = new SalesOrderType();
-									oOrderType.gbInit(oClientInfo, oOrder.oMember.lProp("OrderType"));
+									oOrderType.gbInit(oClientInfo, oOrder.oMember.get_lProp("OrderType"));
 
 									if (oOrderType.lFincancials == -3)
 									{
 										decimal cAmount = DataMethods.gcGetDBValue(oClientInfo,
 															"OrderSum",
 															"tdSalesOrders",
-															"OrderID=" + oOrder.oMember.lProp("ReferenceOrderID").ToString(), 0,
+															"OrderID=" + oOrder.oMember.get_lProp("ReferenceOrderID").ToString(), 0,
 															PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 										if (cAmount > 0)
@@ -167,13 +167,13 @@ namespace dorrador.FrontendApp.AspSalesTools
 								}
 
 								int lCurrDecimals = DataMethods.glGetDBValue(oClientInfo, "CurrDecimals", "tdCurrencies",
-											  "CurrUnit=" + DataTools.gsStr2Sql(oOrder.oMember.sProp("CurrUnit", "")),
+											  "CurrUnit=" + DataTools.gsStr2Sql(oOrder.oMember.get_sProp("CurrUnit", "")),
 											  2, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-								if (oOrderPos.oMember.lProp("PriceDecimals", 0) == -1)
-									oOrderPos.oMember.set_Prop("Price", oOrderPos.oMember.cProp("Price", 0.0m).gcRound(lCurrDecimals, DataTypeFunctions.wfEnumRoundMode.RoundMode_Up));
+								if (oOrderPos.oMember.get_lProp("PriceDecimals", 0) == -1)
+									oOrderPos.oMember.set_Prop("Price", DataTypeFunctions.gcRound(oOrderPos.oMember.get_cProp("Price", 0.0m), (short)lCurrDecimals, DataTypeFunctions.wfEnumRoundMode.wfRoundModeUp));
 								else
-									oOrderPos.oMember.set_Prop("Price", oOrderPos.oMember.cProp("Price", 0.0m).gcRound(oOrderPos.oMember.lProp("PriceDecimals", 0), DataTypeFunctions.wfEnumRoundMode.RoundMode_Up));
+									oOrderPos.oMember.set_Prop("Price", DataTypeFunctions.gcRound(oOrderPos.oMember.get_cProp("Price", 0.0m), (short)oOrderPos.oMember.get_lProp("PriceDecimals", 0), DataTypeFunctions.wfEnumRoundMode.wfRoundModeUp));
 							}
 							else
 								oOrderPos.oMember.set_Prop(sProp, orderNode.text);
@@ -191,7 +191,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 			}
 
 			//Adresse nachinterpretieren
-			if (oOrder.oMember.lProp("SwitchDeliveryAddress", 0) != 0)
+			if (oOrder.oMember.get_lProp("SwitchDeliveryAddress", 0) != 0)
 			{
 				mSwitchProp(oOrder, "Name1", "SAName1");
 				mSwitchProp(oOrder, "Name2", "SAName2");
@@ -208,8 +208,8 @@ namespace dorrador.FrontendApp.AspSalesTools
 		private static void mSwitchProp(SalesOrder oSalesOrder, string sProp1, string sProp2)
 		{
 			//Addresse nachinterpretieren
-			object vntValue = oSalesOrder.oMember.vntProp(sProp1, null);
-			oSalesOrder.oMember.set_Prop(sProp1, oSalesOrder.oMember.vntProp(sProp2, null));
+			object vntValue = oSalesOrder.oMember.get_vntProp(sProp1, null);
+			oSalesOrder.oMember.set_Prop(sProp1, oSalesOrder.oMember.get_vntProp(sProp2, null));
 			oSalesOrder.oMember.set_Prop(sProp2, vntValue);
 		}
 
@@ -329,9 +329,9 @@ namespace dorrador.FrontendApp.AspSalesTools
 					break;
 				}
 
-				oOrderPos = (SalesOrderPos)oSalesOrder.Positions.get_oItem(lItemIndex);
+				oOrderPos = (SalesOrderPos)oSalesOrder.Positions[lItemIndex];
 				//inkl. gelöschter
-				if (oOrderPos.oMember.bProp("PosDeleted", false) || oOrderPos.oMember.bProp("IsAdditional", false))
+				if (oOrderPos.oMember.get_bProp("PosDeleted", false) || oOrderPos.oMember.get_bProp("IsAdditional", false))
 					lPageIndex++;
 			}
 

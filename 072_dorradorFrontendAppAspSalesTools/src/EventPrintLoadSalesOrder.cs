@@ -21,7 +21,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 			{
 				DynamicObject oBusinessObject = (DynamicObject)oParam;
 
-				oSalesOrder = (SalesOrder)oBusinessObject.oProp("Order", null);
+				oSalesOrder = (SalesOrder)oBusinessObject.get_oProp("Order", null);
 				bSmartReport = true;
 			}
 			else
@@ -30,19 +30,19 @@ namespace dorrador.FrontendApp.AspSalesTools
 			}
 
 			if (DataMethods.glGetDBValue(oClientInfo, "Fincancials", "tdSalesOrderTypes",
-				"OrderType=" + oSalesOrder.oMember.lProp("OrderType", 0).ToString(), 0,
+				"OrderType=" + oSalesOrder.oMember.get_lProp("OrderType", 0).ToString(), 0,
 				PublicEnums.wfEnumDataSources.wfDataSourceData) != -4)
 				// Anzahlungsrechnung
 				return;
 
 			int lPrePaymentTextPos;
 			lPrePaymentTextPos = GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesPrePaymentTextPos",
-				"", oSalesOrder.oMember.lProp("DivisionNr", 0));
+				0, oSalesOrder.oMember.get_lProp("DivisionNr", 0));
 			if (lPrePaymentTextPos != 1 && lPrePaymentTextPos != 2)
 				return;
 
 			string sLanguage;
-			sLanguage = oSalesOrder.oMember.sProp("Language", "");
+			sLanguage = oSalesOrder.oMember.get_sProp("Language", "");
 
 			string sTmpText;
 
@@ -69,19 +69,19 @@ namespace dorrador.FrontendApp.AspSalesTools
 
 			foreach (SalesOrderPos oOrderPos in oSalesOrder.Positions)
 			{
-				if (oOrderPos.oMember.lProp("PositionFlags", 0) == 4)
+				if (oOrderPos.oMember.get_lProp("PositionFlags", 0) == 4)
 				{
-					lTaxKey = oOrderPos.oMember.lProp("TaxKey", 0);
+					lTaxKey = oOrderPos.oMember.get_lProp("TaxKey", 0);
 
-					if (oSalesOrder.oMember.bProp("PriceType", false) == true)
+					if (oSalesOrder.oMember.get_bProp("PriceType", false) == true)
 					{
-						cAmountGross = -oOrderPos.oMember.cProp("Price", 0.0m);
+						cAmountGross = -oOrderPos.oMember.get_cProp("Price", 0.0m);
 						cTax = Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cAmountGross, false);
 						cAmountNet = cAmountGross - cTax;
 					}
 					else
 					{
-						cAmountNet = -oOrderPos.oMember.cProp("Price", 0.0m);
+						cAmountNet = -oOrderPos.oMember.get_cProp("Price", 0.0m);
 						cTax = Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cAmountNet, true);
 						cAmountGross = cAmountNet + cTax;
 					}
@@ -90,18 +90,18 @@ namespace dorrador.FrontendApp.AspSalesTools
 					sFullTextPos += StringFunctions.vbCrLf();
 
 					sFullTextPos += Dictionary.gsTranslateUserLanguage(oClientInfo, GeneralProperties.gsGetGeneralProperty(oClientInfo, "SalesPrePaymentPosText",
-						"", oSalesOrder.oMember.lProp("DivisionNr", 0)), sLanguage);
+						"", oSalesOrder.oMember.get_lProp("DivisionNr", 0)), sLanguage);
 
 					sFullTextPos = StringFunctions.Replace(sFullTextPos, "$1", DataTypeFunctions.gsFormatNumber(cAmountNet, 2), true);
 					sFullTextPos = StringFunctions.Replace(sFullTextPos, "$3", DataTypeFunctions.gsFormatNumber(cTax, 2), true);
 					sFullTextPos = StringFunctions.Replace(sFullTextPos, "$2", DataTypeFunctions.gsFormatNumber(cAmountGross, 2), true);
-					sFullTextPos = StringFunctions.Replace(sFullTextPos, "$4", Currencies.gsGetCurrSign(oClientInfo, oSalesOrder.oMember.sProp("CurrUnit", "")), true);
+					sFullTextPos = StringFunctions.Replace(sFullTextPos, "$4", Currencies.gsGetCurrSign(oClientInfo, oSalesOrder.oMember.get_sProp("CurrUnit", "")), true);
 					sFullTextPos = StringFunctions.Replace(sFullTextPos, "$5", Tax.gcGetTaxRate2(oClientInfo, lTaxKey).gsCStr(), true);
 
-					sPrePayNumber = DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + oOrderPos.oMember.lProp("PrePaymentOPId", 0).ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+					sPrePayNumber = DataMethods.gsGetDBValue(oClientInfo, "OpenItemNr", "tdOpenItemsDebtMain", "OpenItemID=" + oOrderPos.oMember.get_lProp("PrePaymentOPId", 0).ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					sFullTextPos = StringFunctions.Replace(sFullTextPos, "$6", sPrePayNumber, true);
 
-					dtPrePayDate = DataMethods.gdtGetDBValue(oClientInfo, "InitialDate", "tdOpenItemsDebtMain", "OpenItemID=" + oOrderPos.oMember.lProp("PrePaymentOPId", 0).ToString(), new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
+					dtPrePayDate = DataMethods.gdtGetDBValue(oClientInfo, "InitialDate", "tdOpenItemsDebtMain", "OpenItemID=" + oOrderPos.oMember.get_lProp("PrePaymentOPId", 0).ToString(), new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData);
 					sFullTextPos = StringFunctions.Replace(sFullTextPos, "$7", dtPrePayDate.ToShortDateString(), true);
 
 					cAmountGrossSum += cAmountGross;
@@ -116,12 +116,12 @@ namespace dorrador.FrontendApp.AspSalesTools
 				return;
 
 			sTmpText = Dictionary.gsTranslateUserLanguage(oClientInfo, GeneralProperties.gsGetGeneralProperty(oClientInfo, "SalesPrePaymentStartText",
-				"", oSalesOrder.oMember.lProp("DivisionNr", 0)), sLanguage);
+				"", oSalesOrder.oMember.get_lProp("DivisionNr", 0)), sLanguage);
 
-			sTmpText = StringFunctions.Replace(sTmpText, "$1", DataTypeFunctions.gsFormatNumber(oSalesOrder.oMember.cProp("OrderSumGross", 0.0m) - oSalesOrder.oMember.cProp("TaxSum", 0.0m) + cAmountNetSum, 2), true);
-			sTmpText = StringFunctions.Replace(sTmpText, "$3", DataTypeFunctions.gsFormatNumber(oSalesOrder.oMember.cProp("TaxSum", 0.0m) + cTaxSum, 2), true);
-			sTmpText = StringFunctions.Replace(sTmpText, "$2", DataTypeFunctions.gsFormatNumber(oSalesOrder.oMember.cProp("OrderSumGross", 0.0m) + cAmountGrossSum, 2), true);
-			sTmpText = StringFunctions.Replace(sTmpText, "$4", Currencies.gsGetCurrSign(oClientInfo, oSalesOrder.oMember.sProp("CurrUnit", "")), true);
+			sTmpText = StringFunctions.Replace(sTmpText, "$1", DataTypeFunctions.gsFormatNumber(oSalesOrder.oMember.get_cProp("OrderSumGross", 0.0m) - oSalesOrder.oMember.get_cProp("TaxSum", 0.0m) + cAmountNetSum, 2), true);
+			sTmpText = StringFunctions.Replace(sTmpText, "$3", DataTypeFunctions.gsFormatNumber(oSalesOrder.oMember.get_cProp("TaxSum", 0.0m) + cTaxSum, 2), true);
+			sTmpText = StringFunctions.Replace(sTmpText, "$2", DataTypeFunctions.gsFormatNumber(oSalesOrder.oMember.get_cProp("OrderSumGross", 0.0m) + cAmountGrossSum, 2), true);
+			sTmpText = StringFunctions.Replace(sTmpText, "$4", Currencies.gsGetCurrSign(oClientInfo, oSalesOrder.oMember.get_sProp("CurrUnit", "")), true);
 
 			sFullTextPos = sTmpText + sFullTextPos;
 
@@ -129,12 +129,12 @@ namespace dorrador.FrontendApp.AspSalesTools
 			sFullTextPos += StringFunctions.vbCrLf();
 
 			sTmpText = Dictionary.gsTranslateUserLanguage(oClientInfo, GeneralProperties.gsGetGeneralProperty(oClientInfo, "SalesPrePaymentEndText",
-				"", oSalesOrder.oMember.lProp("DivisionNr", 0)), sLanguage);
+				"", oSalesOrder.oMember.get_lProp("DivisionNr", 0)), sLanguage);
 
-			sTmpText = StringFunctions.Replace(sTmpText, "$1", DataTypeFunctions.gsFormatNumber(oSalesOrder.oMember.cProp("OrderSumGross", 0.0m) - oSalesOrder.oMember.cProp("TaxSum", 0.0m), 2), true);
-			sTmpText = StringFunctions.Replace(sTmpText, "$3", DataTypeFunctions.gsFormatNumber(oSalesOrder.oMember.cProp("TaxSum", 0.0m), 2), true);
-			sTmpText = StringFunctions.Replace(sTmpText, "$2", DataTypeFunctions.gsFormatNumber(oSalesOrder.oMember.cProp("OrderSumGross", 0.0m), 2), true);
-			sTmpText = StringFunctions.Replace(sTmpText, "$4", Currencies.gsGetCurrSign(oClientInfo, oSalesOrder.oMember.sProp("CurrUnit", "")), true);
+			sTmpText = StringFunctions.Replace(sTmpText, "$1", DataTypeFunctions.gsFormatNumber(oSalesOrder.oMember.get_cProp("OrderSumGross", 0.0m) - oSalesOrder.oMember.get_cProp("TaxSum", 0.0m), 2), true);
+			sTmpText = StringFunctions.Replace(sTmpText, "$3", DataTypeFunctions.gsFormatNumber(oSalesOrder.oMember.get_cProp("TaxSum", 0.0m), 2), true);
+			sTmpText = StringFunctions.Replace(sTmpText, "$2", DataTypeFunctions.gsFormatNumber(oSalesOrder.oMember.get_cProp("OrderSumGross", 0.0m), 2), true);
+			sTmpText = StringFunctions.Replace(sTmpText, "$4", Currencies.gsGetCurrSign(oClientInfo, oSalesOrder.oMember.get_sProp("CurrUnit", "")), true);
 
 			sFullTextPos += sTmpText;
 
@@ -142,7 +142,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 			{
 				SalesOrderPos oTextOrderPos = new SalesOrderPos();
 				oTextOrderPos = new SalesOrderPos();
-				oTextOrderPos.gbNew(oClientInfo, BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.SalesPosTypeText);
+				oTextOrderPos.gbNew(oClientInfo, BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeText);
 
 				if (bSmartReport)
 				{
@@ -162,7 +162,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 				oSalesOrder.Positions.bAdd(oTextOrderPos);
 			}
 			else if (lPrePaymentTextPos == 2)
-				oSalesOrder.oMember.set_Prop("FooterText", sFullTextPos + StringFunctions.vbCrLf() + StringFunctions.vbCrLf() + oSalesOrder.oMember.sProp("FooterText", ""));
+				oSalesOrder.oMember.set_Prop("FooterText", sFullTextPos + StringFunctions.vbCrLf() + StringFunctions.vbCrLf() + oSalesOrder.oMember.get_sProp("FooterText", ""));
 		}
 		#endregion
 	}

@@ -14,6 +14,7 @@ using dorrador.Sys.Permissions;
 
 using System.Collections.Concurrent;
 
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using ProductRID = dorrador.BusinessTasks.Base.RecordIDs.RecordIDsStdEnums.wfStdRecordIDEnum;
 
 
@@ -198,7 +199,7 @@ namespace dorrador.FrontendApp.AspSalesTools
             // paths that return early.
             if (DataTypeFunctions.IsNumeric(sPrice)) cPrice = DataTypeFunctions.gcCCur(sPrice);
 
-            bool bAddChgLog = ChangeLogMethods.gbChangeLogWithValues(oClientInfo, dorrador.BusinessTasks.Base.RecordIDs.RecordIDsStdEnums.wfStdRecordIDEnum.Products);
+            bool bAddChgLog = ChangeLogMethods.gbChangeLogWithValues(oClientInfo, (int)dorrador.BusinessTasks.Base.RecordIDs.RecordIDsStdEnums.wfStdRecordIDEnum.Products);
             sWhere = "PriceListID=" + lPriceList + " AND ProductID=" + lProduct + " AND VariantID=0";
 
             // An empty price with an empty scale removes every row for the product in this list,
@@ -244,10 +245,10 @@ namespace dorrador.FrontendApp.AspSalesTools
                     // The scale is "qty;price" pairs separated by '#', e.g. "10;9.50#50;8.00"
                     // gives two rows, 10 at 9.50 and 50 at 8.00. A pair with no ';' throws at
                     // Prices[1].
-                    Quantity = sScale.Split("#");
+                    Quantity = sScale.Split('#');
                     for (lCount = 0; lCount <= BasicFunctions.UBound(Quantity); lCount++)
                     {
-                        Prices = Quantity[lCount].Split(";");
+                        Prices = Quantity[lCount].Split(';');
                         cPrice = 0;
                         cQty = 0;
                         if (DataTypeFunctions.IsNumeric(Prices[1])) cPrice = DataTypeFunctions.gcCCur(Prices[1]);

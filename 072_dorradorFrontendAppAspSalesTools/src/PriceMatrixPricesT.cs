@@ -111,14 +111,14 @@ namespace dorrador.FrontendApp.AspSalesTools
 
                             if (sPriceScale.bIsNotNullOrEmpty())
                             {
-                                string[] Quantity = sPriceScale.Split("#");
+                                string[] Quantity = sPriceScale.Split('#');
                                 string[] Prices;
                                 decimal cQty;
 
                                 for (lCount = 0; lCount <= BasicFunctions.UBound(Quantity); lCount++)
                                 {
 
-                                    Prices = Quantity[lCount].Split(";");
+                                    Prices = Quantity[lCount].Split(';');
                                     cPrice = 0;
                                     cQty = 0;
 

@@ -13,6 +13,7 @@ using dorrador.FrontendApp.WebPortal.Shop;
 using dorrador.BusinessTasks.Stock.StockMain;
 using dorrador.BusinessTasks.Purchase.Orders;
 using dorrador.BusinessTasks.Base.General;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 namespace dorrador.FrontendApp.AspSalesTools
 {
     public class SalesOrderInfo
@@ -2715,7 +2716,8 @@ namespace dorrador.FrontendApp.AspSalesTools
 		{
 			if (bFromPurchase)
 			{
-				PurchaseOrderPos oPos = PurchaseOrderPosMethods.goGetPosition(oClientInfo, lOrderID, lOrderPosID);
+				PurchaseOrder oPurchaseOrder = new PurchaseOrder();
+				PurchaseOrderPos oPos = oPurchaseOrder.gbLoad(oClientInfo, lOrderID) ? PurchaseOrderPosMethods.goGetPosition(oClientInfo, oPurchaseOrder, lOrderPosID) : null;
 				if (oPos == null)
 					return DataTypeFunctions.dtNull;
 				return oPos.oMember.get_dtProp("DeliveryDate");

@@ -33,7 +33,7 @@ namespace dorrador.FrontendApp.WebPortal.Base
         }
 
         /// <summary>An element's text in the portal's language, else its text for all languages.</summary>
-        public static string gsGetElementText(PortalInfo oPortalInfo, int lElementID, string sTextName, bool bEdit)
+        public static string gsGetElementText(PortalInfo oPortalInfo, int lElementID, string sTextName, bool bEdit = false)
         {
             return BaseUpdates.EditTools.gsGetElementText(oPortalInfo.oClientInfo, lElementID, sTextName, oPortalInfo.sLanguage, bEdit);
         }
@@ -105,6 +105,21 @@ namespace dorrador.FrontendApp.WebPortal.Base
                 frs.MoveNext();
             }
             return false;
+        }
+
+        /// <summary>
+        /// Whether a page or element with a show condition is shown: the handlers of the before-event
+        /// WebPortal/ShowCondition (tsSysEvents) decide by the object's property Show; shown when none says no.
+        /// </summary>
+        public static bool gbCheckShowCondition(PortalInfo oPortalInfo, int lConditionID, int lElementID, int lPageID)
+        {
+            var oCondition = new DynamicObject();
+            oCondition.set_Prop("PortalInfo", oPortalInfo);
+            oCondition.set_Prop("ConditionID", lConditionID);
+            oCondition.set_Prop("ElementID", lElementID);
+            oCondition.set_Prop("PageID", lPageID);
+            SysEvents.gbRaiseBeforeEventObject(oPortalInfo.oClientInfo, "WebPortal", "ShowCondition", lConditionID.ToString(), oCondition);
+            return oCondition.get_bProp("Show", true);
         }
 
         /// <summary>The CSS class of an element's part, from its property "Class" + part.</summary>

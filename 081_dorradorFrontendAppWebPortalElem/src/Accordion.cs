@@ -3,7 +3,6 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Data;
 using dorrador.Sys.Xml;
 using dorrador.FrontendApp.WebPortal.Base;
-using dorrador.Sys.Security;
 
 namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 {

@@ -1,7 +1,6 @@
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 using dorrador.Sys.Data;
-using dorrador.Sys.Security;
 using dorrador.Sys.Xml;
 using dorrador.FrontendApp.WebPortal.Base;
 

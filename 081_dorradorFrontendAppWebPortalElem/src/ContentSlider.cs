@@ -1,8 +1,8 @@
 using System;
 
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.Security;
 using dorrador.Sys.Tools;
 
 using dorrador.FrontendApp.WebPortal.Base;

@@ -3,10 +3,10 @@ using System.Collections.Generic;
 using System.Linq;
 
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
 using dorrador.FrontendApp.WebPortal.Base;
-using dorrador.Sys.Security;
 using dorrador.Sys.Main;
 using dorrador.FrontendApp.WebPortal.BaseUpdates;
 

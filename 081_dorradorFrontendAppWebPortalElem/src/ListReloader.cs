@@ -2,8 +2,8 @@ using System.Collections.Generic;
 
 using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Security;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.FrontendApp.WebPortal.Base;
 

@@ -1,13 +1,9 @@
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.ADODB;
 using dorrador.FrontendApp.WebPortal.Base;
-using dorrador.ASPHelpTools;
-using dorrador.ASPHelpTools.UI;
 using System.Web.UI;
 using ASPControls = System.Web.UI.WebControls;
 using HTMLControls = System.Web.UI.HtmlControls;
-using dorrador.ProductCatalog;
 
 namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 {
@@ -44,7 +40,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 
 
             frsMenuEntries = DataMethods.gfrsGetFastRecordset(moPortalInfo.oClientInfo, "PageID,PageDesc,ShowInMenu,IsIntranetPage,CheckRights,ShowCondition,MenuAction",
-                                                   "tdWPPages", "ParentPage=" + lPageID, "", "PageIndex,PageID", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                   "tdWPPages", "ParentPage=" + moPage.lCurrentPageID, "", "PageIndex,PageID", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!frsMenuEntries.EOF)
             {
@@ -58,7 +54,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                     bOK = Toolfunctions.gbCheckShowCondition(moPortalInfo, frsMenuEntries[5].lValue, 0, frsMenuEntries[0].lValue);
 
                 if (bOK && frsMenuEntries[4].bValue) // CheckRights
-                    bOK = Toolfunctions.gbCheckRights(moPortalInfo, frsMenuEntries[0].lValue, wfEnumRecordEntityIDs.wfeReadForumBoardinPortal);
+                    bOK = Toolfunctions.gbCheckRights(moPortalInfo, frsMenuEntries[0].lValue, wfEnumRecordEntityIDs.wfPage);
 
 
                 if (bOK)

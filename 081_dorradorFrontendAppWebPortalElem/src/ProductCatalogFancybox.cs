@@ -253,12 +253,12 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                         strTitleText = strDescTemplate;
                         // Placeholders: $1 index, $2 image count, $3 description. With 5 images,
                         // "Image $1 of $2" gives "Image 0 of 5".
-                        strTitleText = strTitleText.Replace("$1", iCurrentIndex, true);
-                        strTitleText = strTitleText.Replace("$2", iNumberOfImages, true);
-                        strTitleText = strTitleText.Replace("$3", oImageRS["DocumentDesc"].sValue, true);
+                        strTitleText = StringFunctions.Replace(strTitleText, "$1", iCurrentIndex, true);
+                        strTitleText = StringFunctions.Replace(strTitleText, "$2", iNumberOfImages, true);
+                        strTitleText = StringFunctions.Replace(strTitleText, "$3", oImageRS["DocumentDesc"].sValue, true);
                     }
                     // Double quotes are stripped so the text cannot end the attribute early.
-                    osHTML.bAppend(" title=\"" + strTitleText.Replace("\"", "", true) + "\" ");
+                    osHTML.bAppend(" title=\"" + StringFunctions.Replace(strTitleText, "\"", "", true) + "\" ");
                 }
                 if (!String.IsNullOrEmpty(strAltText)) osHTML.bAppend(" alt=\"" + strAltText + "\" ");
                 osHTML.bAppend(">" + StringFunctions.vbCrLf());

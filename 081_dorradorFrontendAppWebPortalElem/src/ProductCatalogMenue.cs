@@ -1,5 +1,6 @@
 using System.Linq;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.FrontendApp.WebPortal.Base;
 using dorrador.FrontendApp.WebPortal.BaseUpdates;
@@ -323,7 +324,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             {
                 // If the visitor has no rights for the mapped page, an empty link is returned and
                 // the caller drops the entry.
-                if (!Toolfunctions.gbCheckRights(oPortalInfo, lPCatPageID, wfEnumRecordEntityIDs.peProductCatalogID))
+                if (!Toolfunctions.gbCheckRights(oPortalInfo, lPCatPageID, wfEnumRecordEntityIDs.wfPage))
                     return string.Empty;
 
                 sReturn = Links.gsGetPageLink(oPortalInfo, lPCatPageID, 0, false, "", 0, 0, lCatalogID);

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Text;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.FrontendApp.WebPortal.Base;
 using dorrador.FrontendApp.WebPortal.BaseUpdates;
 using dorrador.Sys.Main;
@@ -65,35 +66,35 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             string sDesc;
 
             if (!bReadProps()) return false;
-            sImageSizePreview = oProps.sProp("ImgSizePreview");
-            sImageSizeGalery = oProps.sProp("ImgSizeGalery");
-            sImageSizeFancy = oProps.sProp("ImgSizeFancy");
+            sImageSizePreview = oProps.get_sProp("ImgSizePreview");
+            sImageSizeGalery = oProps.get_sProp("ImgSizeGalery");
+            sImageSizeFancy = oProps.get_sProp("ImgSizeFancy");
 
-            sCss = oProps.sProp("WPFormatExt");
-            if (sCss.bIsNullOrEmpty()) sCss = oProps.sProp("Class");
+            sCss = oProps.get_sProp("WPFormatExt");
+            if (sCss.bIsNullOrEmpty()) sCss = oProps.get_sProp("Class");
 
-            sClassImg = oProps.sProp("WPFormatImgExt");
-            if (sClassImg.bIsNullOrEmpty()) sClassImg = oProps.sProp("ClassImg");
+            sClassImg = oProps.get_sProp("WPFormatImgExt");
+            if (sClassImg.bIsNullOrEmpty()) sClassImg = oProps.get_sProp("ClassImg");
 
-            sClassGalleryEntry = oProps.sProp("WPFormatGalleryEntryExt");
-            if (sClassGalleryEntry.bIsNullOrEmpty()) sClassGalleryEntry = oProps.sProp("ClassGalleryEntry");
+            sClassGalleryEntry = oProps.get_sProp("WPFormatGalleryEntryExt");
+            if (sClassGalleryEntry.bIsNullOrEmpty()) sClassGalleryEntry = oProps.get_sProp("ClassGalleryEntry");
 
-            sClassImgSub = oProps.sProp("WPFormatSubImgExt");
-            if (sClassImgSub.bIsNullOrEmpty()) sClassImgSub = oProps.sProp("ClassGalleryImg");
+            sClassImgSub = oProps.get_sProp("WPFormatSubImgExt");
+            if (sClassImgSub.bIsNullOrEmpty()) sClassImgSub = oProps.get_sProp("ClassGalleryImg");
 
-            sClassGallery = oProps.sProp("WPFormatGalleryExt");
-            if (sClassGallery.bIsNullOrEmpty()) sClassGallery = oProps.sProp("ClassGallery");
+            sClassGallery = oProps.get_sProp("WPFormatGalleryExt");
+            if (sClassGallery.bIsNullOrEmpty()) sClassGallery = oProps.get_sProp("ClassGallery");
 
-            sImgHeight = oProps.sProp("ImageHeight");
-            sImgWidth = oProps.sProp("ImageWidth");
+            sImgHeight = oProps.get_sProp("ImageHeight");
+            sImgWidth = oProps.get_sProp("ImageWidth");
 
-            sDocumentGroup = oProps.sProp("DocumentGroup");
-            sDocumentGroupPreview = oProps.sProp("DocumentGroupPreview");
-            lGalleryImages = oProps.lProp("GalleryImages");
-            lAppendProductImagesWhenVariant = oProps.lProp("AppendProductImagesWhenVariant");
-            bProductVariantImages = oProps.bProp("ProductVariantImages");
+            sDocumentGroup = oProps.get_sProp("DocumentGroup");
+            sDocumentGroupPreview = oProps.get_sProp("DocumentGroupPreview");
+            lGalleryImages = oProps.get_lProp("GalleryImages");
+            lAppendProductImagesWhenVariant = oProps.get_lProp("AppendProductImagesWhenVariant");
+            bProductVariantImages = oProps.get_bProp("ProductVariantImages");
 
-            sFancyBoxVersion = oProps.sProp("FancyBoxVersion");
+            sFancyBoxVersion = oProps.get_sProp("FancyBoxVersion");
             // A FancyBoxVersion of "0" (the value set on insert) or an empty one means "pick
             // automatically from the portal's jQuery include".
             if (sFancyBoxVersion == "0" || string.IsNullOrEmpty(sFancyBoxVersion))
@@ -111,30 +112,30 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                     sFancyBoxVersion = "0.1.3.4";
             }
 
-            sCustomParameter = oProps.sProp("CustomParameter");
+            sCustomParameter = oProps.get_sProp("CustomParameter");
 
-            sWidth = oProps.sProp("Width");
-            sHeight = oProps.sProp("Height");
-            sOverlayColor = oProps.sProp("OverlayColor");
-            sPadding = oProps.sProp("Padding");
-            bOpacity = oProps.bProp("Opacity");
-            bCyclic = oProps.bProp("Cyclic");
-            sOverlayOpacity = oProps.sProp("OverlayOpacity");
-            sTransitionIn = oProps.sProp("TransitionIn");
-            sTransitionOut = oProps.sProp("TransitionOut");
-            sTransitionChange = oProps.sProp("TransitionChange");
-            sSpeedIn = oProps.sProp("SpeedIn");
-            sSpeedOut = oProps.sProp("SpeedOut");
-            sCyclicSpeed = oProps.sProp("CyclicSpeed");
-            sChangeSpeed = oProps.sProp("ChangeSpeed");
-            sChangeFade = oProps.sProp("ChangeFade");
-            bShowCloseButton = oProps.bProp("ShowCloseButton");
-            bShowNavArrows = oProps.bProp("ShowNavArrows");
-            bEnableEscapeButton = oProps.bProp("EnableEscapeButton");
-            bRespectImageDetailSetting = oProps.bProp("RespectImageDetailSetting");
-            bForceAltText = oProps.bProp("ForceAltText");
-            sReplacementImagePath = oProps.sProp("ReplacementImagePath");
-            sTitleType = oProps.sProp("TitleType");
+            sWidth = oProps.get_sProp("Width");
+            sHeight = oProps.get_sProp("Height");
+            sOverlayColor = oProps.get_sProp("OverlayColor");
+            sPadding = oProps.get_sProp("Padding");
+            bOpacity = oProps.get_bProp("Opacity");
+            bCyclic = oProps.get_bProp("Cyclic");
+            sOverlayOpacity = oProps.get_sProp("OverlayOpacity");
+            sTransitionIn = oProps.get_sProp("TransitionIn");
+            sTransitionOut = oProps.get_sProp("TransitionOut");
+            sTransitionChange = oProps.get_sProp("TransitionChange");
+            sSpeedIn = oProps.get_sProp("SpeedIn");
+            sSpeedOut = oProps.get_sProp("SpeedOut");
+            sCyclicSpeed = oProps.get_sProp("CyclicSpeed");
+            sChangeSpeed = oProps.get_sProp("ChangeSpeed");
+            sChangeFade = oProps.get_sProp("ChangeFade");
+            bShowCloseButton = oProps.get_bProp("ShowCloseButton");
+            bShowNavArrows = oProps.get_bProp("ShowNavArrows");
+            bEnableEscapeButton = oProps.get_bProp("EnableEscapeButton");
+            bRespectImageDetailSetting = oProps.get_bProp("RespectImageDetailSetting");
+            bForceAltText = oProps.get_bProp("ForceAltText");
+            sReplacementImagePath = oProps.get_sProp("ReplacementImagePath");
+            sTitleType = oProps.get_sProp("TitleType");
 
             if (sImgHeight.bIsNotNullOrEmpty())
                 sImgHeight = " height=\"" + sImgHeight + "\" ";
@@ -165,8 +166,8 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             oEventProps.set_Prop("ProductID", lProductID);
             oEventProps.set_Prop("VariantID", lVariantID);
             SysEvents.gbRaiseBeforeEventObject(moPortalInfo.oClientInfo, "Webportal", "GetProductFancyboxProductID", lProductID.ToString(), oEventProps);
-            lProductID = oEventProps.lProp("ProductID");
-            lVariantID = oEventProps.lProp("VariantID");
+            lProductID = oEventProps.get_lProp("ProductID");
+            lVariantID = oEventProps.get_lProp("VariantID");
             // A non-empty CustomParameter replaces the whole generated option list; none of the
             // individual effect, speed or overlay properties are used then.
             sClass = sCustomParameter;
@@ -480,7 +481,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             sJoins.Append("INNER JOIN tsDocumentTypes dt ON d.DocumentType=dt.DocumentTypeID");
 
             // Private documents, those with PrivateDocID above zero, are always excluded.
-            if (oProps.bProp("WithLinkDocuments", false))
+            if (oProps.get_bProp("WithLinkDocuments", false))
                 sFilter = new StringBuilder(" (dt.DocumentType='image' OR dt.documenttype = 'link' OR dt.documenttype = 'image-link') " +
                                             " AND ISNULL(d.PrivateDocID,0)<=0 ");
             else
@@ -699,9 +700,9 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
         private int mlGetImageSizeDocumentID(int lMainDocumentID, string sImageSizeName, List<DynamicObject> oListAllDocuments)
         {
             if (oListAllDocuments == null || lMainDocumentID == 0 || string.IsNullOrEmpty(sImageSizeName)) return lMainDocumentID;
-            DynamicObject oDoc = oListAllDocuments.Find(doc => doc.sProp("ImageSizeName") == sImageSizeName && doc.lProp("MainDocumentID") == lMainDocumentID);
-            if (oDoc == null || oDoc.lProp("ImageDocumentID") == 0) return lMainDocumentID;
-            return oDoc.lProp("ImageDocumentID");
+            DynamicObject oDoc = oListAllDocuments.Find(doc => doc.get_sProp("ImageSizeName") == sImageSizeName && doc.get_lProp("MainDocumentID") == lMainDocumentID);
+            if (oDoc == null || oDoc.get_lProp("ImageDocumentID") == 0) return lMainDocumentID;
+            return oDoc.get_lProp("ImageDocumentID");
         }
 
 

@@ -132,19 +132,19 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                     //Multiuse-Gutschein
                     if (DataMethods.gbDBExists(moPortalInfo.oClientInfo, "1", "tdWPShoppingCartPos SCP INNER JOIN tdCouponNumbers CN ON CN.NumberID = SCP.CouponNumberID",
                                                "SCP.ShoppingCartID = " + ShoppingCartID + " AND CN.CouponNumber = " + sCouponNumber.gs2Sql()))
-                        lRetErr = CouponMethods.wfSalesCouponErrors.CouponAlreadyUsed;
+                        lRetErr = CouponMethods.wfSalesCouponErrors.wfErrUsed;
                 }
                 else
                 {
                     //Einmalgutschein
                     if (DataMethods.gbDBExists(moPortalInfo.oClientInfo, "1", "tdWPShoppingCartPos", "ShoppingCartID=" + ShoppingCartID + " AND CouponNumberID=" + oFindCo["NumberID"].lValue))
-                        lRetErr = CouponMethods.wfSalesCouponErrors.CouponAlreadyUsed;
+                        lRetErr = CouponMethods.wfSalesCouponErrors.wfErrUsed;
                 }
             }
 
 
 			// gutscheinnummer nicht gefunden
-			if ( lRetErr != CouponMethods.wfSalesCouponErrors.NoError )	
+			if ( lRetErr != CouponMethods.wfSalesCouponErrors.wfNoError )	
 			{
 				// passende fehlermeldung
 				string sText = "ErrTextFail";
@@ -152,8 +152,8 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 				// back to ErrTextFail.
 				switch ( lRetErr )
 				{
-					case CouponMethods.wfSalesCouponErrors.CouponExpired : sText = "ErrTextExpired"; break;
-					case CouponMethods.wfSalesCouponErrors.CouponAlreadyUsed : sText = "ErrTextUsed"; break;
+					case CouponMethods.wfSalesCouponErrors.wfErrExpired : sText = "ErrTextExpired"; break;
+					case CouponMethods.wfSalesCouponErrors.wfErrUsed : sText = "ErrTextUsed"; break;
 				}
 				
 				moPortalInfo.oClientInfo.oErrors.bAdd( Toolfunctions.gsGetElementText( moPortalInfo, mlElementID, sText, false ) );

@@ -4,10 +4,9 @@ using dorrador.Sys.Data;
 using dorrador.FrontendApp.WebPortal.Base;
 using dorrador.FrontendApp.WebPortal.BaseUpdates;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Data.DataMethods;
+using static dorrador.Sys.Data.DataMethods;
 using dorrador.FrontendApp.WebPortal;
 using dorrador.FrontendApp.WebPortal.Shop;
-using dorrador.FrontendApp.Elements;
 
 
 namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
@@ -505,7 +504,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                 {
                     // A real label is tied to the checkbox through "for", so clicking the text
                     // toggles it.
-                    osHTML.bAppend("<label for=\"" + sElementName + "\" id=\"" + msElementName + "_Label\" ");
+                    osHTML.bAppend("<label for=\"" + sElementName + "\" id=\"" + sElementName + "_Label\" ");
                 }
                 else
                     osHTML.bAppend("<" + moPortalInfo.sLabelTag + " id=\"" + sElementName + "_Label\" ");

@@ -107,7 +107,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                 while (!rsLists.EOF)
                 {
                   sIDs += ";" + rsLists[0].sValue;
-                  sDescs += ";" + Main.Dictionary.gsTranslateUserLanguage(moPortalInfo.oClientInfo, rsLists[1].sValue, moPortalInfo.sLanguage);
+                  sDescs += ";" + dorrador.Sys.Main.Dictionary.gsTranslateUserLanguage(moPortalInfo.oClientInfo, rsLists[1].sValue, moPortalInfo.sLanguage);
                   rsLists.MoveNext();
                 }
                 aIDs = sIDs.Split(';');

@@ -2,7 +2,6 @@ using dorrador.FrontendApp.WebPortal.BaseUpdates;
 using dorrador.FrontendApp.WebPortal.Base;
 using dorrador.FrontendApp.WebPortal.Shop;
 using dorrador.FrontendSystem.AspTools;
-using dorrador.FrontendSystem.AspTools.Dialogs;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using System.Linq;

@@ -96,7 +96,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
             }
 
             osHTML.bAppend("<" + moPortalInfo.sLabelTag + " class=\"" + sClass + "\">" + FESC + " </" + moPortalInfo.sLabelTag + ">");
-            osHTML.bAppend("<" + moPortalInfo.sLabelTag + "  class=\"" + sClassInput + "\">" + DataTypeFunctions.gcRound(rating, rounding, DataTypeFunctions.wfEnumRoundMode.RoundFromFive).ToString() + " </" + moPortalInfo.sLabelTag + ">");
+            osHTML.bAppend("<" + moPortalInfo.sLabelTag + "  class=\"" + sClassInput + "\">" + DataTypeFunctions.gcRound(rating, rounding, DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness).ToString() + " </" + moPortalInfo.sLabelTag + ">");
             osHTML.bAppend("</DIV>");
             if (AddBR == "-1")
                 osHTML.bAppend("<BR>");

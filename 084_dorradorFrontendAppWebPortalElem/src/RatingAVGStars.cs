@@ -90,7 +90,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
             osHTML.bAppend("<TR>");
             for (i = 1; i <= 5; i++)
             {
-                if (i <= DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(rating, 0, DataTypeFunctions.wfEnumRoundMode.RoundFromFive)))
+                if (i <= DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(rating, 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness)))
                     util = sImagePathSet;
                 else util = sImagePathNotSet;
 

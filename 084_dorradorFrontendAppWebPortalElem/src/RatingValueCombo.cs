@@ -2,7 +2,6 @@ using System;
 using dorrador.Sys.Tools;
 
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.AccessFrameworkOLE;
 using dorrador.Sys.Main;
 
 using dorrador.FrontendApp.WebPortal.Base;

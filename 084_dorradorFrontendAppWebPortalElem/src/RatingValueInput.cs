@@ -1,5 +1,4 @@
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.AccessFrameworkOLE;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 

@@ -1,7 +1,6 @@
 using System;
 
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.AccessFrameworkOLE;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 

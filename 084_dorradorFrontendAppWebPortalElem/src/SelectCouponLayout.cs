@@ -1,5 +1,6 @@
 using dorrador.FrontendApp.WebPortal.Base;
 using dorrador.Sys.Tools;
+using dorrador.Sys.Data;
 using System.Collections.Generic;
 using System.Linq;
 

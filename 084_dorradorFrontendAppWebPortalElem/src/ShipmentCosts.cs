@@ -3,9 +3,8 @@ using System.Web;
 using System.Collections.Generic;
 
 using dorrador.Sys.Data;
-using dorrador.Sys.ManageAttribute;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.Management;
 using dorrador.Sys.Tools;
 
 using dorrador.FrontendApp.WebPortal.Base;

@@ -3,7 +3,7 @@ using System.Web;
 using System.Collections.Generic;
 
 using dorrador.Sys.Data;
-using dorrador.Sys.ManageAttribute;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 
@@ -100,7 +100,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                     {
                         int lTaxKey = ProductFunctions.glGetTaxKey(moPortalInfo);
                         decimal cTaxAmount = Tax.gcGetTaxValue2(moPortalInfo.oClientInfo, lTaxKey, cExemptAmount);
-                        cTaxAmount = DataTypeFunctions.gcRound(cTaxAmount, 2, DataTypeFunctions.wfEnumRoundMode.AutoRound);
+                        cTaxAmount = DataTypeFunctions.gcRound(cTaxAmount, 2, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal);
                         cExemptAmount = cExemptAmount - cTaxAmount;
                     }
                 }
@@ -110,7 +110,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
                     {
                         int lTaxKey = ProductFunctions.glGetTaxKey(moPortalInfo);
                         decimal cTaxAmount = Tax.gcGetTaxValue2(moPortalInfo.oClientInfo, lTaxKey, cExemptAmount, true);
-                        cTaxAmount = DataTypeFunctions.gcRound(cTaxAmount, 2, DataTypeFunctions.wfEnumRoundMode.AutoRound);
+                        cTaxAmount = DataTypeFunctions.gcRound(cTaxAmount, 2, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal);
                         cExemptAmount = cExemptAmount + cTaxAmount;
                     }
                 }

@@ -1,11 +1,9 @@
 using dorrador.FrontendApp.WebPortal.BaseUpdates;
 using dorrador.FrontendApp.WebPortal.Base;
 using dorrador.FrontendApp.WebPortal.Shop;
-using dorrador.FrontendApp.WebPortal.Elements.BaseFunc;
 using dorrador.Sys.Data;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.Main.Management;
-using dorrador.Sys.ManageAttribute;
 using dorrador.Sys.Tools;
 
 namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd

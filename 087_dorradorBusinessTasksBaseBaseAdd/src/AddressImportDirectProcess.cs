@@ -6,6 +6,8 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Base.General;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
+using Extensions = dorrador.Sys.Data.Extensions;
 
 namespace dorrador.BusinessTasks.Base.BaseAddressImport
 {

@@ -12,8 +12,6 @@ using System.Diagnostics;
 using System.Text.RegularExpressions;
 
 using dorrador.FrontendSystem.AspSystem;
-using dorrador.FrontendSystem.AspSystem.WebServerControls;
-using ModALManager = dorrador.FrontendSystem.AspSystem.ModALManager;
 
 using dorrador.Sys;
 using DataTools = dorrador.Sys.Data.DataTools;

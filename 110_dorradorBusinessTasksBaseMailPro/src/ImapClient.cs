@@ -10,6 +10,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using OutSqlMethods = dorrador.Sys.Data.DataMethods;
 using OutSqlMethods2 = dorrador.Sys.Data.DataMethods2;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using OutDict = dorrador.Sys.Main.Dictionary;
 using OutEvents = dorrador.Sys.Main.SysEvents;
 using OutSettings = dorrador.Sys.Main.Settings;
@@ -348,7 +349,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
                 oClientInfo.oErrors.bAdd(ex.Message);
 
                 string sMsg = null;
-                if(!OutEvents.gbRaiseAfterEvent(oClientInfo, "EntityDelete", "IncomeFolders", lInsertFolderID.ToString(), out sMsg))
+                if(!OutEvents.gbRaiseAfterEvent(oClientInfo, "EntityDelete", "IncomeFolders", lInsertFolderID.ToString(), ref sMsg))
                     oClientInfo.oErrors.bAdd(sMsg);
 
                 return false;

@@ -1,4 +1,5 @@
 using dorrador.Sys.Data;
+using dorrador.Sys.Tools;
 using static dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.MailProvider.Imap

@@ -141,7 +141,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                     // Order rows have no single temp entry, so a one-row recordset is built by
                     // hand. Its only EntryID points to the summary bar handled in goGetBarParams.
                     oRS = new Recordset();
-                    oRS.AddField(new Sys.Data.Field(oRS, 0, "EntryID", 10, DataTypeFunctions.wfEnumDataTypes.String));
+                    oRS.AddField(new Sys.Data.Field(oRS, 0, "EntryID", 10, DataTypeFunctions.wfEnumDataTypes.wfDataTypeString));
                     oRS.AddNew();
                     oRS.MoveFirst();
                     oRS["EntryID"].Value = "PPSOrders-" + sID;

@@ -1,7 +1,6 @@
 using System;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
-using dorrador.Sys.Controls;
 using dorrador.BusinessTasks.Reporting;
 
 namespace dorrador.BusinessTasks.Reporting.PlanningTable
@@ -273,7 +272,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
 			for (i = oCol.Count() - 1; i >= 0; i--)
 			{
-				if (DataTypeFunctions.gsCStr(oCol.get_Item(i)) == sItem)
+				if (DataTypeFunctions.gsCStr(oCol[i]) == sItem)
 					return true;
 			}
 

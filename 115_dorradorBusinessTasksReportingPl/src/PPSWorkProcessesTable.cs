@@ -1,7 +1,6 @@
 using System;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Data;
-using dorrador.Sys.Controls;
 using dorrador.BusinessTasks.Reporting;
 
 namespace dorrador.BusinessTasks.Reporting.PlanningTable

@@ -3,6 +3,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.FrontendSystem.AspTools;
 using System.Web;
 
@@ -571,8 +572,8 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                 int lLength = mlGetMonthLength(oClientInfo, dtStartDate) - 1;
                 for (int lCount = 0; lCount <= lLength; lCount++)
                 {
-                    lLeft = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(SCROLLWIDTH + lCount * lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.enRoundMathematical));
-                    mGetMonthDayLabel(oClientInfo, DataTypeFunctions.glCInt((DataTypeFunctions.gcRound(lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.enRoundMathematical))), lLeft, 
+                    lLeft = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(SCROLLWIDTH + lCount * lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal));
+                    mGetMonthDayLabel(oClientInfo, DataTypeFunctions.glCInt((DataTypeFunctions.gcRound(lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal))), lLeft, 
                         lMainContentHeight, dtStartDate.AddDays(lCount), ofs);
                 }
             }
@@ -581,8 +582,8 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                 int lLength = mlGetQuarterLength(oClientInfo, dtStartDate) - 1;
                 for (int lCount = 0; lCount <= lLength; lCount++)
                 {
-                    lLeft = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(SCROLLWIDTH + lCount * lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.enRoundMathematical));
-                    mGetQuarterDayLabel(oClientInfo, DataTypeFunctions.glCInt((DataTypeFunctions.gcRound(lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.enRoundMathematical))), lLeft,
+                    lLeft = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(SCROLLWIDTH + lCount * lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal));
+                    mGetQuarterDayLabel(oClientInfo, DataTypeFunctions.glCInt((DataTypeFunctions.gcRound(lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal))), lLeft,
                         lMainContentHeight, dtStartDate.AddDays(lCount), ofs);
                 }
             }
@@ -591,8 +592,8 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                 int lLength = mlGetHalfYearLength(oClientInfo, dtStartDate) - 1;
                 for (int lCount = 0; lCount <= lLength; lCount++)
                 {
-                    lLeft = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(SCROLLWIDTH + lCount * lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.enRoundMathematical));
-                    mGetHalfYearDayLabel(oClientInfo, DataTypeFunctions.glCInt((DataTypeFunctions.gcRound(lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.enRoundMathematical))), lLeft,
+                    lLeft = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(SCROLLWIDTH + lCount * lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal));
+                    mGetHalfYearDayLabel(oClientInfo, DataTypeFunctions.glCInt((DataTypeFunctions.gcRound(lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal))), lLeft,
                         lMainContentHeight, dtStartDate.AddDays(lCount), ofs);
                 }
             }
@@ -601,8 +602,8 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                 int lLength = mlGetYearLength(oClientInfo, dtStartDate) - 1;
                 for (int lCount = 0; lCount <= lLength; lCount++)
                 {
-                    lLeft = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(SCROLLWIDTH + lCount * lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.enRoundMathematical));
-                    mGetYearDayLabel(oClientInfo, DataTypeFunctions.glCInt((DataTypeFunctions.gcRound(lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.enRoundMathematical))), lLeft,
+                    lLeft = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(SCROLLWIDTH + lCount * lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal));
+                    mGetYearDayLabel(oClientInfo, DataTypeFunctions.glCInt((DataTypeFunctions.gcRound(lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal))), lLeft,
                         lMainContentHeight, dtStartDate.AddDays(lCount), ofs);
                 }
             }
@@ -618,8 +619,8 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                 int lLength = mlGetWeekLength(oClientInfo) - 1;
                 for (int lCount = 0; lCount <= lLength; lCount++)
                 {
-                    lLeft = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(SCROLLWIDTH + lCount * lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.enRoundMathematical));
-                    mGetWeekDayLabel(oClientInfo, DataTypeFunctions.glCInt((DataTypeFunctions.gcRound(lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.enRoundMathematical))), lLeft, 
+                    lLeft = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(SCROLLWIDTH + lCount * lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal));
+                    mGetWeekDayLabel(oClientInfo, DataTypeFunctions.glCInt((DataTypeFunctions.gcRound(lPixelPerDay, 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal))), lLeft, 
                         lMainContentHeight, dtStartDate.AddDays(lCount), ofs);
                 }
             }

@@ -1,6 +1,5 @@
 using System;
 using dorrador.Sys.Tools;
-using dorrador.Sys.Controls;
 using dorrador.Sys.Data;
 
 

@@ -273,8 +273,8 @@ namespace dorrador.BusinessTasks.PPS.PPSOrders
 
                 oMember.set_Prop("StartDate", ors.get_Item("StartDate").dtValue);
                 oMember.set_Prop("EndDate", ors.get_Item("EndDate").dtValue);
-                PQParams.AddParam("StartDate", ors.get_Item("StartDate").dtValue);
-                PQParams.AddParam("EndDate", ors.get_Item("EndDate").dtValue);
+                PQParams.AddParamDateTime("StartDate", ors.get_Item("StartDate").dtValue);
+                PQParams.AddParamDateTime("EndDate", ors.get_Item("EndDate").dtValue);
                 DataMethods2.glDBExecutePQ(oclientinfo, "UPDATE tdPPSOrderWorkplans SET StartDate=@StartDate, EndDate=@EndDate WHERE PPSOrderWorkplanID=@PPSOrderWorkplanID", PQParams);
                 return true;
             }
@@ -376,6 +376,58 @@ namespace dorrador.BusinessTasks.PPS.PPSOrders
                     System.Web.HttpUtility.HtmlEncode(oPos.oMember.get_sProp("PosUnit", "")) + "</td></tr>");
             }
             return sbHTML.Append("</table>").ToString();
+        }
+    }
+
+    public class PPSProposalFunctions
+    {
+        /// <summary>
+        /// Offene Fertigungsdispo eines Artikels: Basismenge der Fertigungsdispoeinträge, aus denen noch kein Auftrag entstand.
+        /// </summary>
+        public static decimal gcGetOpenPPSProposalQuantity(ClientInfo oClientInfo, int lProductID, int lVariantID, int lDivisionNr)
+        {
+            QueryParams PQParams = new QueryParams();
+            PQParams.AddParam("ProductID", lProductID);
+            PQParams.AddParam("VariantID", lVariantID);
+            string sClause = "ProductID=@ProductID AND VariantID=@VariantID AND NOT EXISTS (SELECT PPSProposalID FROM tdPPSProposalOrders ppo WHERE ppo.PPSProposalID=tdPPSProposals.PPSProposalID)";
+            if (lDivisionNr != 0)
+            {
+                PQParams.AddParam("DivisionNr", lDivisionNr);
+                sClause += " AND DivisionNr=@DivisionNr";
+            }
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "SUM(BaseQuantity) AS Quantity", "tdPPSProposals", sClause, PQParams, "", "",
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            return rs.EOF ? 0 : rs.get_Item("Quantity").cValue;
+        }
+
+        /// <summary>
+        /// Legt einen Fertigungsdispoeintrag an; oProps bringt weitere Spalten (z.B. ProposalDate). Gibt die PPSProposalID zurück, 0 bei Fehler.
+        /// </summary>
+        public static int glCreatePPSProposal(ClientInfo oClientInfo, int lProductID, int lVariantID, decimal cBaseQuantity, string sDescription, DynamicObject oProps)
+        {
+            PPSProposal oProposal = new PPSProposal();
+            oProposal.oMember.gbNew(oProps);
+            oProposal.oMember.set_Prop("ProductID", lProductID);
+            oProposal.oMember.set_Prop("VariantID", lVariantID);
+            oProposal.oMember.set_Prop("BaseQuantity", cBaseQuantity);
+            if (!string.IsNullOrEmpty(sDescription)) oProposal.oMember.set_Prop("Description", sDescription);
+            if (!oProposal.bInsert(oClientInfo)) return 0;
+            return oProposal.oMember.get_lProp("PPSProposalID", 0);
+        }
+
+        /// <summary>
+        /// Verweise des Fertigungsdispoeintrags auf die Bedarfe: sPlanningIDs (durch ; getrennt) aus tdProductPlanning.
+        /// </summary>
+        public static bool gbInsertReferences(ClientInfo oClientInfo, int lPPSProposalID, string sPlanningIDs)
+        {
+            List<string> lstIDs = new List<string>();
+            foreach (string sID in sPlanningIDs.Split(';'))
+                if (DataTypeFunctions.glCInt(sID) != 0) lstIDs.Add(DataTypeFunctions.glCInt(sID).ToString());
+            if (lstIDs.Count == 0) return true;
+            QueryParams PQParams = new QueryParams();
+            PQParams.AddParam("PPSProposalID", lPPSProposalID);
+            return DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdPPSProposalReferences(PPSProposalID,ReferenceType,ReferenceID) SELECT @PPSProposalID,PlanningType,OrderPosID" +
+                " FROM tdProductPlanning WHERE PlanningID IN (" + string.Join(",", lstIDs) + ") GROUP BY PlanningType, OrderPosID", PQParams) != 0;
         }
     }
 

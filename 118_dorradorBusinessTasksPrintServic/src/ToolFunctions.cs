@@ -1039,7 +1039,7 @@ namespace dorrador.BusinessTasks.PrintServices
         /// <param name="sType"></param>
         /// <returns></returns>
         /// <param name="oClientInfo"></param>
-        public static bool gbCreatBatchPrint(ClientInfo oClientInfo, int lOrderID, int lBatchPrintID, string sDesc, string sType)
+        public static bool gbCreatBatchPrint(ClientInfo oClientInfo, int lOrderID, int lBatchPrintID, string sDesc, string sType, string sFormInfo = null)
         {
             string sOrderID;
             string sBatchPrintID;
@@ -1051,7 +1051,7 @@ namespace dorrador.BusinessTasks.PrintServices
             sOrderID = DataTypeFunctions.gsCStr(lOrderID);
             sBatchPrintID = DataTypeFunctions.gsCStr(lBatchPrintID);
 
-            string sFormInfo = ToolFunctions.gsGetFormsToPrint(oClientInfo, sOrderID, sType);
+            if (sFormInfo == null) sFormInfo = ToolFunctions.gsGetFormsToPrint(oClientInfo, sOrderID, sType);
             string[] saFormInfo = StringFunctions.Split(sFormInfo, ";");
             for (int iCnt = 0; iCnt <= BasicFunctions.UBound(saFormInfo); iCnt++)
             {
@@ -1073,6 +1073,12 @@ namespace dorrador.BusinessTasks.PrintServices
         /// Selects which PrintType values the form lookup accepts. DirectOrServer is the default
         /// used by the shorter overloads.
         /// </summary>
+        /// <summary>tsPrintBatchTypes.BatchTypeID of a print batch (2: sales order documents).</summary>
+        public enum wfEnumPrintOrderTypes
+        {
+            Sales = 2
+        }
+
         public enum wfEnumPrintFormTypes
         {
             DirectOrServer = 0,

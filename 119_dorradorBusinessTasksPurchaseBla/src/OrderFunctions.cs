@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic; 
 using dorrador.Sys.Data;
+using dorrador.Sys.Tools;
  
 
 namespace dorrador.BusinessTasks.Purchase.BlanketOrders

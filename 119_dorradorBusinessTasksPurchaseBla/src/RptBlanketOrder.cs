@@ -25,7 +25,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
 
         string wfIRptInterface.IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)            
             {
-            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoCriteria)
+            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoNoData)
             {
                 //Wenn nichts gewählt ist, wird Aufforderung angezeigt
                 if (XmlFunctions.gsGetXMLText(sParams, "txtBlanketOrderID", "").bIsNullOrEmpty())
@@ -33,7 +33,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                 else
                     return "";
             }
-            else if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroup)
+            else if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // RptGroupValue holds the BlanketOrderProductID from the first body column;
                 // Convert.ToInt32 throws if the parameter is empty or not numeric.
@@ -80,7 +80,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
 
         Recordset wfIRptInterface.IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
-            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReport);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sFields;
             string sTables;
             string sClause;
@@ -131,7 +131,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                 PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lRecCount > 0)
             {
-                int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReport);
+                int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 //Umrechnung in Anzahl Seiten
                 int lPages = (lRecCount - 1) / lPageSize + 1;
                 return lPages;

@@ -38,10 +38,10 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             string sBlanketOrderDateTo = "";
             string sInfoText = "";
 
-            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoCriteria)
+            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoNoData)
             {
             }
-            else if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroup)
+            else if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 //Gruppen-Inforeihe soll gefüllt werden
                 lBlanketOrderID = Convert.ToInt32(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));
@@ -110,7 +110,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             // stays an empty string.
             bool bThisReportOptionOrderVariants = wfIRptInterface.ReportingTools.gbSettingShowCol(oClientInfo, sReport, "Varianten", true);
 
-            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReport);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sFields;
             string sTables;
             string sClause;
@@ -176,7 +176,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                 PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lRecCount > 0)
             {
-                int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReport);
+                int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 //Umrechnung in Anzahl Seiten
                 int lPages = (lRecCount - 1) / lPageSize + 1;
                 return lPages;

@@ -1,23 +1,11 @@
 using System;
-using System.Windows.Forms;
 
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using SysData = dorrador.Sys.Data;
-using SysUtils = dorrador.Sys.Data.Utils;
 
-using dorrador.Products.Basic;
-using dorrador.Basic.ProductUnits;
-using dorrador.Products.StockVariants;
-using dorrador.Products.Stock;
-using dorrador.Products.Purchase.Prices;
-using dorrador.Products.Purchase.Orders;
-using dorrador.Products.Purchase.BlanketOrders;
-using dorrador.Products.PPS.Proposals;
-using dorrador.Products.PPS.Orders;
 using dorrador.BusinessTasks.Purchase.Orders;
-using dorrador.BusinessTasks.Permissions;
 
 namespace dorrador.BusinessTasks.Purchase.Proposals
 {

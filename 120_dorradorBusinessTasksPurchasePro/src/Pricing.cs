@@ -2,10 +2,8 @@ using System;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
-using dorrador.BusinessTasks.Base.Products;
 using dorrador.BusinessTasks.Base.ProductUnits;
 using dorrador.BusinessTasks.Purchase.Prices;
-using dorrador.Sys.Base.Settings;
 
 namespace dorrador.BusinessTasks.Purchase.Proposals
 {
@@ -70,7 +68,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 " INNER JOIN tdSuppliers s ON ps.SupplierID=s.SupplierID " +
                 " INNER JOIN tdAddresses a ON s.AddressID=a.AddressID",
                 sClause,
-                "", "", DataSources.wfDataSrcTableOnly);
+                "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // and #7985 ... der ewige Lieferant
 
@@ -83,7 +81,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 oClientInfo,
                 "po.SupplierID",
                 " (select max(pos.orderid) as OrderID from tdpurchaseorderpos as pos inner join tdPurchaseOrders as po on po.OrderID = pos.orderid where po.ordertype = 3 and pos.productid = @ProductID ) as LastOrder" +
-                " inner join tdPurchaseOrders as po on po.OrderID = LastOrder.OrderID", "", oParams, 0, DataSources.wfDataSrcTableOnly);
+                " inner join tdPurchaseOrders as po on po.OrderID = LastOrder.OrderID", "", oParams, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rs.EOF)
             {
@@ -116,7 +114,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 "ProductID=" + rs["ProductID"].lValue.ToString() + " AND SupplierID=" + rs["SupplierID"].lValue.ToString(),
                 "",
                 "Quantity",
-                DataSources.wfDataSrcTableOnly);
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsDummy.EOF)
             {
                 // Quantity 1 is already covered by the _Main entry.
@@ -145,7 +143,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                     "ProductID=" + rs.get_Item("ProductID").lValue.ToString() + " AND SupplierID=" + rs.get_Item("SupplierID").lValue.ToString(),
                     "",
                     "Quantity",
-                    DataSources.wfDataSrcTableOnly);
+                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!rsDummy.EOF)
             {
                 if (rsDummy[0].cValue != 1)
@@ -174,7 +172,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                     "mm.SupplierID=" + rs["SupplierID"].lValue.ToString() + " AND m.PriceGroupProduct=" + rs["PriceGroup"].sValue.gs2Sql(),
                     "",
                     "Quantity",
-                    DataSources.wfDataSrcTableOnly);
+                    dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!rsDummy.EOF)
                 {
                     if (rsDummy[0].cValue != 1)
@@ -267,13 +265,13 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 "tdProductSuppliers",
                 "ProductID=" + lProductID.ToString() + " AND SupplierID=" + lSupplierID.ToString(),
                 0,
-                DataSources.wfDataSrcTableOnly);
+                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             string sPurchaseUnit = DataMethods.gsGetDBValue(
                 oClientInfo,
                 "PurchaseUnit",
                 "tdProductSuppliers",
-                "ProductID=" + lProductID.ToString() + " AND SupplierID=" + lSupplierID.ToString(), "", DataSources.wfDataSrcTableOnly);
+                "ProductID=" + lProductID.ToString() + " AND SupplierID=" + lSupplierID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (cMinQuantity > 0)
             {
@@ -288,7 +286,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                                                                "tdProductSuppliers",
                                                                "ProductID=" + lProductID.ToString() + " AND SupplierID=" + lSupplierID.ToString(),
                                                                0,
-                                                               DataSources.wfDataSrcTableOnly);
+                                                               dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (cBundleQuantity > 0)
             {
@@ -347,7 +345,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 oClientInfo,
                 "BaseUnit",
                 "tdProducts",
-                "ProductID=" + lProdID.ToString(), "", DataSources.wfDataSrcTableOnly);
+                "ProductID=" + lProdID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (colPrices == null)
                 colPrices = gcolGetScaledPrices(ref oClientInfo, lProdID);

@@ -388,7 +388,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
                     //Wenn die Bestelleinheit der Produktmasseinheit entpricht (default) kann auch gleich in die Lagereinheit umgerechnet werden. Ansonsten wird zuerst in die Beschaffungseinheit umgerchnet,
                     //die umgerechnete Menge als Grundlage benützt und anschliessend in die Basiseinheit umgerechnet
-                    Sys.BusinessTasks.Base.ProductUnits.ProductUnit.gbConvertToTargetUnit(oClientInfo, cBaseQuantity, sTargetUnit, lProductID, ref cTargetQuantity, ref sBaseUnit, ref cConversion);
+                    BusinessTasks.Base.ProductUnits.ProductUnit.gbConvertToTargetUnit(oClientInfo, cBaseQuantity, sTargetUnit, lProductID, ref cTargetQuantity, ref sBaseUnit, ref cConversion);
 
                     //Wenn die Umrechnungsfunktion NULL-Werte liefert wurde keine Einheitenumrechnung vorgenommen
                     if ((cTargetQuantity == 0) && (cConversion == 0))
@@ -399,7 +399,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                     else
                         {
                         //Basis zurück rechnen
-                        Sys.BusinessTasks.Base.ProductUnits.ProductUnit.gbConvertToBaseUnit(oClientInfo, cTargetQuantity, sTargetUnit, lProductID, ref cProposalBaseQty, ref sProductUnit, ref cConversion);
+                        BusinessTasks.Base.ProductUnits.ProductUnit.gbConvertToBaseUnit(oClientInfo, cTargetQuantity, sTargetUnit, lProductID, ref cProposalBaseQty, ref sProductUnit, ref cConversion);
 
                         // If converting the order quantity back gives less than the need in base
                         // units, one more order unit is added so the order covers the need.
@@ -452,12 +452,12 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             bool bNewPrice = false;
             // Price and discount are looked up again for the final quantity and unit. This
             // replaces the values read from the supplier record above.
-            cPrice = Sys.BusinessTasks.Purchase.Prices.PurchasePrices.gcGetProductPrice(oClientInfo, lSupplierID, lProductID, cTargetQuantity, sCurrUnit, false, oClientInfo.oClientProperties.dtBookingDate, 0, ref lRowsAffeted, 0, sBaseUnit, lTryTargetUnit);
-            cDiscount = Sys.BusinessTasks.Purchase.Prices.PurchasePrices.gcGetProductDiscount(oClientInfo, lSupplierID, lProductID, cTargetQuantity, oClientInfo.oClientProperties.dtBookingDate, ref bNewPrice, sBaseUnit, lTryTargetUnit);
+            cPrice = BusinessTasks.Purchase.Prices.PurchasePrices.gcGetProductPrice(oClientInfo, lSupplierID, lProductID, cTargetQuantity, sCurrUnit, false, oClientInfo.oClientProperties.dtBookingDate, 0, ref lRowsAffeted, 0, sBaseUnit, lTryTargetUnit);
+            cDiscount = BusinessTasks.Purchase.Prices.PurchasePrices.gcGetProductDiscount(oClientInfo, lSupplierID, lProductID, cTargetQuantity, oClientInfo.oClientProperties.dtBookingDate, ref bNewPrice, sBaseUnit, lTryTargetUnit);
 
             // Sind offene Rahmenaufträge vorhanden, suche nach den passenden Rahmenvertragsdaten
             int lBlanketPosID = 0;
-            string sBlanketIDs = Sys.BusinessTasks.Purchase.BlanketOrders.OrderFunctions.gsGetOpenBlanketOrders(oClientInfo, lProductID, lSupplierID);
+            string sBlanketIDs = BusinessTasks.Purchase.BlanketOrders.OrderFunctions.gsGetOpenBlanketOrders(oClientInfo, lProductID, lSupplierID);
             if (Sys.Data.Extensions.bIsNotNullOrEmpty(sBlanketIDs))
                 {
                 // Only the first ID of the semicolon-separated list of open blanket orders is
@@ -663,8 +663,8 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
                     //Wenn die Bestelleinheit der Produktmasseinheit entpricht (default) kann auch gleich in die Lagereinheit umgerechnet werden. Ansonsten wird zuerst in die Beschaffungseinheit umgerchnet,
                     //die umgerechnete Menge als Grundlage benützt und anschliessend in die Basiseinheit umgerechnet
-                    Sys.BusinessTasks.Base.ProductUnits.ProductUnit.gbConvertToTargetUnit(oClientInfo, cBaseQuantity, sSelectedUnit, lProductID, ref cTargetQuantity, ref sBaseUnit, ref cConversion);
-                    Sys.BusinessTasks.Base.ProductUnits.ProductUnit.gbConvertToBaseUnit(oClientInfo, cTargetQuantity, sSelectedUnit, lProductID, ref cHelp, ref sTBaseUnit, ref cConversion);
+                    BusinessTasks.Base.ProductUnits.ProductUnit.gbConvertToTargetUnit(oClientInfo, cBaseQuantity, sSelectedUnit, lProductID, ref cTargetQuantity, ref sBaseUnit, ref cConversion);
+                    BusinessTasks.Base.ProductUnits.ProductUnit.gbConvertToBaseUnit(oClientInfo, cTargetQuantity, sSelectedUnit, lProductID, ref cHelp, ref sTBaseUnit, ref cConversion);
 
                     // Same round-up as when a supplier is set: one more order unit if the
                     // back-converted quantity falls short of the base quantity.
@@ -715,7 +715,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 decimal cPurConv = 1;
                 cHelp = 0;
 
-                Sys.BusinessTasks.Base.ProductUnits.ProductUnit.gbConvertToTargetUnit(oClientInfo, 1, sSelectedUnit,
+                BusinessTasks.Base.ProductUnits.ProductUnit.gbConvertToTargetUnit(oClientInfo, 1, sSelectedUnit,
                     lProductID, ref cPurConv, ref sPurUnit, ref cHelp);
 
                 if (cHelp != 0) cPrice *= cHelp;
@@ -825,7 +825,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             // database.
             oBatchPos.cQuantity = oBatchPos.cQuantity * cConversion;
             // Rounding away from zero, so 2.345 with 2 decimals becomes 2.35.
-            oBatchPos.cQuantity = Sys.Tools.DataTypeFunctions.gcRound(oBatchPos.cQuantity, lDecimals, Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfAwayFromZero);
+            oBatchPos.cQuantity = Sys.Tools.DataTypeFunctions.gcRound(oBatchPos.cQuantity, lDecimals, Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness);
 
             return true;
             }

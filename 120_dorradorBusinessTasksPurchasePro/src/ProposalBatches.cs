@@ -1,14 +1,7 @@
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
-using dorrador.BusinessTasks.Base.Texts;
-using dorrador.BusinessTasks.Base.Products;
 using dorrador.BusinessTasks.Base.ProductUnits;
-using dorrador.BusinessTasks.Base.Records;
-using dorrador.BusinessTasks.Messages;
-using dorrador.BusinessTasks.Sales.SalesOrders;
-using dorrador.BusinessTasks.Production.ProductionOrders;
-using dorrador.Sys.Permission;
 
 namespace dorrador.BusinessTasks.Purchase.Proposals
 {

@@ -7,6 +7,7 @@ using static dorrador.Sys.Data.DataMethods;
 using static dorrador.Sys.Data.DataMethods2;
 using static dorrador.Sys.Data.DataTools;
 using static dorrador.Sys.Data.Extensions;
+using static dorrador.Sys.Tools.BooleanFunctions;
 using static dorrador.Sys.Tools.StringFunctions;
 using static dorrador.Sys.Tools.DynamicObject;
 using static dorrador.Sys.Tools.DataTypeFunctions;
@@ -391,7 +392,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             {
 
 
-                sBatchNumber = gsGetDBValue(oClientInfo, "max(BatchDesc)", "tdPurchaseProposalOrderBatches", "UserName = " + gs2Sql(oClientInfo.oClientProperties.sCurrentUser) +
+                sBatchNumber = gsGetDBValue(oClientInfo, "max(BatchDesc)", "tdPurchaseProposalOrderBatches", "UserName = " + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser) +
                                                     " AND CreationDate = " + gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (bIsNullOrEmpty(sBatchNumber))
@@ -408,7 +409,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                          "(OrderBatchID,CreationDate,UserName,BatchDesc)" +
                          "VALUES (" + lOrderBatchID + "," +
                          gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate) + "," +
-                         gs2Sql(oClientInfo.oClientProperties.sCurrentUser) + "," +
+                         dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser) + "," +
                          gsStr2Sql(sDescription) + ")";
 
                 glDBExecute(oClientInfo, sFilter);
@@ -643,7 +644,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
                 sMessage = "INSERT INTO tdPurchaseProposalOrders " +
                     "(BatchID,OrderID,CreationDate,UserName,OrderBatchID)  SELECT DISTINCT BatchID," + lOrderID + "," +
-                    gsDateTime2Sql(DateTime.Now) + "," + gs2Sql(oClientInfo.oClientProperties.sCurrentUser) + "," + lOrderBatchID +
+                    gsDateTime2Sql(DateTime.Now) + "," + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser) + "," + lOrderBatchID +
                     " FROM tdPurchaseProposals  WHERE ProposalID IN (" + Replace(sProposalIDs, ";", ",", true) + ")";
                 glDBExecute(oClientInfo, sMessage);
 
@@ -683,7 +684,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                                 string sClause;
                                 sClause = "BlanketOrderProductID=" + lBlanketOrderProductID;
                                 sClause = gsClauseAnd(sClause, "BlanketOrderID=" + lBlanketOrderID);
-                                sClause = gsClauseAnd(sClause, "DeliveryDate=" + gs2Sql(slPos.oMember.get_dtProp("DeliveryDate")));
+                                sClause = gsClauseAnd(sClause, "DeliveryDate=" + dorrador.Sys.Data.Extensions.gs2Sql(slPos.oMember.get_dtProp("DeliveryDate")));
                                 sClause = gsClauseAnd(sClause, "MainPosID IS NULL");
                                 sClause = gsClauseAnd(sClause, "PurchaseOrderPosIDOrder IS NULL");
 
@@ -764,14 +765,14 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
             // jeweils von Basismenge in Bestelleinheit umrechnen "... / Umrechnungsfaktor" - dann Rundung - dann wieder zurückrechnen
             cBaseQuantity = oPos.oMember.get_cProp("BaseQuantity") / cUnitConversion;
-            cBaseQuantity = gcRound(cBaseQuantity, oPos.oMember.get_lProp("QuantityDecimals"), DataTypeFunctions.wfEnumRoundMode.wfRoundHalfUp);
+            cBaseQuantity = gcRound(cBaseQuantity, oPos.oMember.get_lProp("QuantityDecimals"), DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness);
             oPos.oMember.set_Prop("Quantity", cBaseQuantity);
             oPos.oMember.set_Prop("BaseQuantity", cBaseQuantity * cUnitConversion);
 
             foreach (PurchaseOrderPosVar oV in oPos.Variants)
             {
                 cBaseQuantity = oV.oMember.get_cProp("BaseQuantity") / cUnitConversion;
-                cBaseQuantity = gcRound(cBaseQuantity, oPos.oMember.get_lProp("QuantityDecimals"), DataTypeFunctions.wfEnumRoundMode.wfRoundHalfUp);
+                cBaseQuantity = gcRound(cBaseQuantity, oPos.oMember.get_lProp("QuantityDecimals"), DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness);
 
                 oV.oMember.set_Prop("Quantity", cBaseQuantity);
                 oV.oMember.set_Prop("BaseQuantity", cBaseQuantity * cUnitConversion);

@@ -4,7 +4,6 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Permissions;
-using dorrador.BusinessTasks.Purchase.OrderTools;
 using dorrador.BusinessTasks.Stock.StockVariants;
 using dorrador.BusinessTasks.Stock.StockMain;
 using dorrador.BusinessTasks.PPS.PPSOrders;

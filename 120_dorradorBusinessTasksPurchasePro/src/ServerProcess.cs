@@ -193,7 +193,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 // than processing items without a batch.
                 if (lBatchID == 0)
                 {
-                    oClientInfo.oErrors.bAdd(0, "Fehler beim Erzeugen des Dispostapels", "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                    oClientInfo.oErrors.bAdd(0, "Fehler beim Erzeugen des Dispostapels", "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -313,7 +313,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                     var rsProposals = DataMethods.grsGetDBRecordsetPage(oClientInfo, 1, oPropParams.lComponents, "pp.PPSProposalID,PPSOrderID"
                                                                       , "tdPPSProposals pp LEFT JOIN tdPPSProposalOrders ppo ON pp.PPSProposalID=ppo.PPSProposalID"
                                                                       , "CreationUser=" + oClientInfo.oClientProperties.sCurrentUser.gs2Sql(), "", "CreationDate DESC"
-                                                                      , PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                                      , dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!rsProposals.EOF)
                     {
                         if (rsProposals["PPSOrderID"].lValue > 0)
@@ -699,7 +699,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 oPropParams.lAggregate = PublicEnums.wfEnumPurchaseProposalAggregates.wfPurchaseProposalAggregateDaily;
             // Without a valid target date the horizon defaults to five years after the client's
             // booking date.
-            if (oPropParams.dtProposalTo.gbDate() == false)
+            if (DataTypeFunctions.gbDate(oPropParams.dtProposalTo) == false)
                 oPropParams.dtProposalTo = DataTypeFunctions.DateAdd("yyyy", 5, oClientInfo.oClientProperties.dtBookingDate);
 
 

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.Collections;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;

@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 
 using dorrador.Sys.Data;
-using dorrador.Sys.Main.Tools;
+using static dorrador.Sys.Main.Tools;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using Main = dorrador.Sys.Main;

@@ -2,7 +2,6 @@ using System.Collections.Generic;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.BusinessTasks.Sales.Orders;
-using dorrador.BusinessTasks.Sales.Orders.Invoices;
 
 namespace dorrador.BusinessTasks.Sales.BlanketOrders
 {

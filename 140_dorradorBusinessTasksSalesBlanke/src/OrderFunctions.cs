@@ -5,6 +5,7 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 
 using dorrador.BusinessTasks.Sales.Orders;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Sales.BlanketOrders
 {

@@ -5,6 +5,7 @@ using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.FrontendApp.AspSalesTools;
+using SalesOrderInfo = dorrador.FrontendApp.AspSalesTools.SalesOrderInfo;
 using Main = dorrador.Sys.Main;
 using PublicEnums = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
@@ -39,9 +40,9 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
                     sInfo = "$EntityBlanketOrders$" + rs["BlanketOrderNumber"].sValue + ", " + rs["Matchcode"].sValue + " ";
                     // Each period bound is printed only when it holds a real date, so open-ended
                     // orders show one bound or none.
-                    if (rs["OrderDateFrom"].dtValue.gbDate())
+                    if (DataTypeFunctions.gbDate(rs["OrderDateFrom"].dtValue))
                         sInfo += Dictionary.gsTranslate(oClientInfo, "von") + " " + rs["OrderDateFrom"].dtValue.ToShortDateString() + " ";
-                    if (rs["OrderDateTo"].dtValue.gbDate())
+                    if (DataTypeFunctions.gbDate(rs["OrderDateTo"].dtValue))
                         sInfo += Dictionary.gsTranslate(oClientInfo, "bis") + " " + rs["OrderDateTo"].dtValue.ToShortDateString() + " ";
                 }
                 return sInfo;

@@ -1,9 +1,9 @@
 using System;
 using dorrador.BusinessTasks.Sales.Orders;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.Permissions.Editions;
+using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 
 namespace dorrador.BusinessTasks.Sales.BlanketOrders
@@ -39,7 +39,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             // When this property is set it takes over from the StateOutput flag of the order type
             // as the rule for which types count as call-off orders.
             string sBlanektOrderTypes = GeneralProperties.gsGetGeneralProperty(oClientInfo, "SalesBlanketOrdersOrderTypes");
-            if (Extensions.bIsNullOrEmpty(sBlanektOrderTypes))
+            if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sBlanektOrderTypes))
             {
                 //Stocking?
                 int ilStocking = DataMethods.glGetDBValue(oClientInfo, "StateOutput", "tdSalesOrderTypes", "OrderType=" + iOrderTypes.ToString(), 0, wfEnumDataSources.wfDataSourceData);
@@ -168,7 +168,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
                 if (pos.oMember.get_lProp("PosType") == 1 &&
                     !pos.oMember.get_bProp("PosDeleted"))
                 {
-                    if (Extensions.bIsNotNullOrEmpty(sSelectedPos)) sSelectedPos += ",";
+                    if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sSelectedPos)) sSelectedPos += ",";
                     sSelectedPos += pos.oMember.get_lProp("OrderPosID").ToString();
 
                     int lBlanketOrderProductID = DataMethods.glGetDBValue(oClientInfo,
@@ -197,7 +197,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             // If no live item lines are left, the NOT IN filter is left out and every product row
             // without positions is deleted. An empty list would produce "NOT IN ()", which is
             // invalid SQL.
-            if (Extensions.bIsNotNullOrEmpty(sSelectedPos))
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sSelectedPos))
                 sSql2 += "   AND InitialSalesOrderPosID NOT IN (" + sSelectedPos + ")";
             sSql2 += "   AND NOT EXISTS (SELECT ProductPosID FROM tdBlanketOrderProductPos pp " +
                      " WHERE pp.BlanketOrderProductID=tdBlanketOrderProducts.BlanketOrderProductID) ";

@@ -11,6 +11,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
 
     using dorrador.BusinessTasks.Sales.Orders;
     using dorrador.BusinessTasks.PrintServices;
+    using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
     #endregion
     public class ColDeliveriesProcess : IServerProcess
@@ -182,8 +183,8 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                 // batch selection.
                 if (bKeepAllNonProductPos)
                 {
-                    if (loopPos.oMember.get_lProp("PosType", 0) != (int)PublicEnums.wfEnumSalesOrderPosTypes.Product &&
-                        loopPos.oMember.get_lProp("PosType", 0) != (int)PublicEnums.wfEnumSalesOrderPosTypes.Text)
+                    if (loopPos.oMember.get_lProp("PosType", 0) != (int)dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct &&
+                        loopPos.oMember.get_lProp("PosType", 0) != (int)dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeText)
                     {
                         // A percentage discount follows the deletion of the position directly
                         // before it, so a discount does not survive alone once its base position

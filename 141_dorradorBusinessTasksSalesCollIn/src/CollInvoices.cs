@@ -4,6 +4,7 @@ using dorrador.Sys.Xml;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.PrintServices;
 using dorrador.BusinessTasks.Sales.Orders;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Sales.CollInvoices
 {

@@ -294,7 +294,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
             string sMessage = string.Empty;
             // Only one contract run may hold the process lock at a time. bCloseServerProcess
             // releases it.
-            if (!SysLocks.gbSetSysLock(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumSysLockTypes.SysLockTypeProcess,
+            if (!SysLocks.gbSetSysLock(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumSysLockTypes.wfSysLockTypeExclusive,
                 "SalesContractsCreate", "*", ref sMessage))
             {
 
@@ -965,18 +965,18 @@ namespace dorrador.BusinessTasks.Sales.Contracts
             // Forms are looked up in three steps, each used only if the previous one found none:
             // automatic forms with the first flag false, then with it true, then user forms.
             sFormIDUser = ToolFunctions.gsGetFormsToPrint(oClientInfo, sRecordID, "Sales", false,
-                ToolFunctions.wfEnumPrintFormTypes.wfFormTypeAutomatic, true);
+                ToolFunctions.wfEnumPrintFormTypes.DirectOrServer, true);
 
             if (sFormIDUser.bIsNullOrEmpty())
             {
                 sFormIDUser = ToolFunctions.gsGetFormsToPrint(oClientInfo, sRecordID, "Sales",
-                    true, ToolFunctions.wfEnumPrintFormTypes.wfFormTypeAutomatic, true);
+                    true, ToolFunctions.wfEnumPrintFormTypes.DirectOrServer, true);
             }
 
             if (sFormIDUser.bIsNullOrEmpty())
             {
                 sFormIDUser = ToolFunctions.gsGetFormsToPrint(oClientInfo, sRecordID, "Sales",
-                    true, ToolFunctions.wfEnumPrintFormTypes.wfFormTypeUser, true);
+                    true, ToolFunctions.wfEnumPrintFormTypes.DirectOrServerOrBatch, true);
             }
 
             oParams.set_Prop("OrderID", lOrderID);
@@ -1283,8 +1283,8 @@ namespace dorrador.BusinessTasks.Sales.Contracts
 
             if (oOrder.Payments.lCount() > 0)
             {
-                lPaymentCondition = oOrder.Payments.get_oItem(0).oMember.get_lProp("PaymentCondition", 0);
-                lBankDataID = oOrder.Payments.get_oItem(0).oMember.get_lProp("BankDataID", 0);
+                lPaymentCondition = oOrder.Payments[0].oMember.get_lProp("PaymentCondition", 0);
+                lBankDataID = oOrder.Payments[0].oMember.get_lProp("BankDataID", 0);
             }
 
 
@@ -1357,7 +1357,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
 			if (sPaymentCheck != "-1"){
 				SalesOrderMethods.gbSetPayment(oClientInfo, oOrder, lPaymentCondition);
                 if (lBankDataID!=0 && oOrder.Payments.lCount()>0)
-                    oOrder.Payments.get_oItem(0).oMember.set_Prop("BankDataID", lBankDataID);
+                    oOrder.Payments[0].oMember.set_Prop("BankDataID", lBankDataID);
 			}
 
 			// check copy representative
@@ -1507,7 +1507,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
             if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesContracts_NoFinalSave", false))
                 bUse4EyePrinciple = false;
 
-			DataTypeFunctions.wfEnumRoundMode enmRoundMode = DataTypeFunctions.wfEnumRoundMode.RoundMode4Eye;
+			DataTypeFunctions.wfEnumRoundMode enmRoundMode = DataTypeFunctions.wfEnumRoundMode.wfRoundModeUp;
 			// With calculation mode 0 quantities are scaled, and
 			// SalesContractQuantityRoundModeBusiness switches their rounding from the four-eye
 			// mode to business rounding. Price scaling always rounds by business rules or
@@ -1517,7 +1517,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
 				bool bRoundCalcModeQuantity;
 				bRoundCalcModeQuantity = GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesContractQuantityRoundModeBusiness", false);
 				if (bRoundCalcModeQuantity)
-					enmRoundMode = DataTypeFunctions.wfEnumRoundMode.RoundModeBusiness;
+					enmRoundMode = DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness;
 			}
 
             foreach (SalesOrderPos oPos in oOrder.Positions)
@@ -1528,9 +1528,9 @@ namespace dorrador.BusinessTasks.Sales.Contracts
 
                     // Only article, material and service positions are scaled. Every non-deleted
                     // position still gets the new delivery date below.
-                    if ((lPosType == (int)dorrador.Sys.Data.PublicEnums.wfEnumPosType.PosType_Article) ||
-                        (lPosType == (int)dorrador.Sys.Data.PublicEnums.wfEnumPosType.PosType_Material) ||
-                        (lPosType == (int)dorrador.Sys.Data.PublicEnums.wfEnumPosType.PosType_Service))
+                    if ((lPosType == (int)dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct) ||
+                        (lPosType == (int)dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeManual) ||
+                        (lPosType == (int)dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeAdditional))
                     {
 
                         // change positon price
@@ -1569,7 +1569,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
                                 cPrice = Currencies.gcCurrRound(oClientInfo, cPrice, sCurrUnit);
                             else
                                 cPrice = DataTypeFunctions.gcRound(cPrice, oPos.oMember.get_lProp("PriceDecimals", 0), 
-                                    DataTypeFunctions.wfEnumRoundMode.RoundModeBusiness);
+                                    DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness);
 
                             oPos.oMember.set_Prop("Price", cPrice);
                         }

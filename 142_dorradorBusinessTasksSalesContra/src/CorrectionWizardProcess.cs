@@ -45,8 +45,8 @@ namespace dorrador.BusinessTasks.Sales.Contracts
             FastString oItemList = new FastString();
             bool bFirst = true;
             // Rows are sorted by MainID, so items are processed in a fixed order.
-            using(FastRecordset oFrs = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "MainID", "tsTempGeneral", sFilter, oQueryParams,
-                "", "MainID"))
+            FastRecordset oFrs = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "MainID", "tsTempGeneral", sFilter, oQueryParams,
+                "", "MainID");
             {
                 while(!oFrs.EOF)
                 {
@@ -85,8 +85,8 @@ namespace dorrador.BusinessTasks.Sales.Contracts
             oQueryParams.AddParam("UserInitials", oClientInfo.oClientProperties.sCurrentUser);
             oQueryParams.AddParam("TempType", "ContractCorrectionWizard");
             oQueryParams.AddParam("ContractResultsID", lContractResultsP);
-            using(FastRecordset oFrs = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "ID1,ID2", "tsTempGeneral", sFilter, oQueryParams,
-                "", "MainID"))
+            FastRecordset oFrs = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "ID1,ID2", "tsTempGeneral", sFilter, oQueryParams,
+                "", "MainID");
             {
                 if(!oFrs.EOF)
                 {
@@ -304,7 +304,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
             int lBatchID = DataMethods.glGetDBValue(oClientInfo, "BatchID", "tsPrintBatches", sFilter, 0);
             if(lBatchID == 0)
             {
-                lBatchID = ToolFunctions.glGetNewPrintBatchID(oClientInfo, sPrintBatchDesc, (int)ToolFunctions.wfEnumPrintBatchTypes.Private, oClientInfo.oClientProperties.lDivisionNr);
+                lBatchID = ToolFunctions.glGetNewPrintBatchID(oClientInfo, sPrintBatchDesc, (int)ToolFunctions.wfEnumPrintOrderTypes.Sales, oClientInfo.oClientProperties.lDivisionNr);
             }
             oParams.set_Prop("PrintBatchID", lBatchID);
         }
@@ -314,20 +314,20 @@ namespace dorrador.BusinessTasks.Sales.Contracts
             string sOrders = lOrderID.ToString();
             // Form lookup tries three passes in turn. If none of them returns a form name, the
             // order is not queued for printing and this does not count as an error.
-            string sFormName = ToolFunctions.gsGetFormsToPrint(oClientInfo, sOrders, "Sales", false, ToolFunctions.wfEnumPrintFormTypes.NoPrintForm);
+            string sFormName = ToolFunctions.gsGetFormsToPrint(oClientInfo, sOrders, "Sales", false, ToolFunctions.wfEnumPrintFormTypes.DirectOrServer);
             if(sFormName.bIsNullOrEmpty())
             {
-                sFormName = ToolFunctions.gsGetFormsToPrint(oClientInfo, sOrders, "Sales", true, ToolFunctions.wfEnumPrintFormTypes.NoPrintForm);
+                sFormName = ToolFunctions.gsGetFormsToPrint(oClientInfo, sOrders, "Sales", true, ToolFunctions.wfEnumPrintFormTypes.DirectOrServer);
             }
             if(sFormName.bIsNullOrEmpty())
             {
-                sFormName = ToolFunctions.gsGetFormsToPrint(oClientInfo, sOrders, "Sales", true, ToolFunctions.wfEnumPrintFormTypes.SalesOrderOffer);
+                sFormName = ToolFunctions.gsGetFormsToPrint(oClientInfo, sOrders, "Sales", true, ToolFunctions.wfEnumPrintFormTypes.DirectOrServerOrBatch);
             }
             if(sFormName.bIsNullOrEmpty()) return;
 
             string sTitle = "";
-            using (FastRecordset oFrs = DataMethods.gfrsGetFastRecordset(oClientInfo, "OrderTypeDesc,OrderNumber,Matchcode", "tdSalesOrders",
-                "OrderID=" + lOrderID.ToString()))
+            FastRecordset oFrs = DataMethods.gfrsGetFastRecordset(oClientInfo, "OrderTypeDesc,OrderNumber,Matchcode", "tdSalesOrders",
+                "OrderID=" + lOrderID.ToString());
             {
                 // The print title is built as "OrderTypeDesc OrderNumber (Matchcode)". It stays
                 // empty when the order cannot be read back.

@@ -23,7 +23,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
 			int lCurrPeriod = Period.glDate2Period(oClientInfo, DateSerial(lYear, 12, 31));
 
 			// Fails with the lock holder's message when another run holds the lock.
-			if (!SysLocks.gbSetSysLock(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumSysLockTypes.wfLockObject, "SalesContractValues", "Calc", ref sErrorMessage))
+			if (!SysLocks.gbSetSysLock(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumSysLockTypes.wfSysLockTypeExclusive, "SalesContractValues", "Calc", ref sErrorMessage))
 			{
 				oClientInfo.oErrors.bAdd(sErrorMessage);
 				return false;

@@ -133,49 +133,49 @@ namespace dorrador.BusinessTasks.Sales.POS
             {
                 // Only the register part of the group value is compared. A currency or condition
                 // change inside one register does not reset the duplicate check.
-                int lGroup = DataTypeFunctions.glCInt(grsGetRptBody.Fields["rptGroupValue"].sValue.Split(';')[0]);
-                if (lLastPOS == lGroup && sLastEntity == grsGetRptBody.Fields["hiddenEntity"].sValue)
+                int lGroup = DataTypeFunctions.glCInt(grsGetRptBody.get_Fields("rptGroupValue").sValue.Split(';')[0]);
+                if (lLastPOS == lGroup && sLastEntity == grsGetRptBody.get_Fields("hiddenEntity").sValue)
                 {
                     // Blank fields and numbers for double values in a group
-                    if (grsGetRptBody.Fields["hiddenEntity"].sValue == "SalesOrders")
+                    if (grsGetRptBody.get_Fields("hiddenEntity").sValue == "SalesOrders")
                     {
                         // A repeated order row keeps its own payment amount, but Net, Tax and
                         // Gross are zeroed so column totals count the order only once.
-                        if (lLastOrderID == grsGetRptBody.Fields["hiddenRecordID"].lValue)
+                        if (lLastOrderID == grsGetRptBody.get_Fields("hiddenRecordID").lValue)
                         {
                             // Sales orders
                             if (sGroup != "3")
                             {
-                                grsGetRptBody.Fields["ChangeDate"].Value = "";
-                                grsGetRptBody.Fields["TypeDesc"].Value = "";
-                                grsGetRptBody.Fields["OrderNumber"].Value = "";
-                                grsGetRptBody.Fields["EmployeeName"].Value = "";
+                                grsGetRptBody.get_Fields("ChangeDate").Value = "";
+                                grsGetRptBody.get_Fields("TypeDesc").Value = "";
+                                grsGetRptBody.get_Fields("OrderNumber").Value = "";
+                                grsGetRptBody.get_Fields("EmployeeName").Value = "";
                             }
-                            grsGetRptBody.Fields["Net"].Value = 0;
-                            grsGetRptBody.Fields["TaxValue"].Value = 0;
-                            grsGetRptBody.Fields["Gross"].Value = 0;
+                            grsGetRptBody.get_Fields("Net").Value = 0;
+                            grsGetRptBody.get_Fields("TaxValue").Value = 0;
+                            grsGetRptBody.get_Fields("Gross").Value = 0;
                         }
                     }
-                    else if (grsGetRptBody.Fields["hiddenEntity"].sValue == "OpenItemPayments")
+                    else if (grsGetRptBody.get_Fields("hiddenEntity").sValue == "OpenItemPayments")
                     {
-                        if (lLastOrderID == grsGetRptBody.Fields["hiddenRecordID"].lValue)
+                        if (lLastOrderID == grsGetRptBody.get_Fields("hiddenRecordID").lValue)
                         {
                             // Open item payments
                             if (sGroup != "3")
                             {
-                                grsGetRptBody.Fields["ChangeDate"].Value = "";
-                                grsGetRptBody.Fields["TypeDesc"].Value = "";
-                                grsGetRptBody.Fields["OrderNumber"].Value = "";
-                                grsGetRptBody.Fields["EmployeeName"].Value = "";
+                                grsGetRptBody.get_Fields("ChangeDate").Value = "";
+                                grsGetRptBody.get_Fields("TypeDesc").Value = "";
+                                grsGetRptBody.get_Fields("OrderNumber").Value = "";
+                                grsGetRptBody.get_Fields("EmployeeName").Value = "";
                             }
                             // Only the cash discount repeats per open item, so only it is zeroed
                             // on later payments of the same item.
-                            grsGetRptBody.Fields["SumCashDiscount"].Value = 0;
+                            grsGetRptBody.get_Fields("SumCashDiscount").Value = 0;
                         }
                     }
                 }
-                lLastOrderID = grsGetRptBody.Fields["hiddenRecordID"].lValue;
-                sLastEntity = grsGetRptBody.Fields["hiddenEntity"].sValue;
+                lLastOrderID = grsGetRptBody.get_Fields("hiddenRecordID").lValue;
+                sLastEntity = grsGetRptBody.get_Fields("hiddenEntity").sValue;
                 lLastPOS = lGroup;
                 grsGetRptBody.MoveNext();
             }
@@ -233,21 +233,21 @@ namespace dorrador.BusinessTasks.Sales.POS
                 string sLastEntity = "";
                 while (!rsSums.EOF)
                 {
-                    cSumAmount += rsSums.Fields["PaymentSum"].cValue;
+                    cSumAmount += rsSums.get_Fields("PaymentSum").cValue;
                     // Sums of amounts include every row. Net, Tax, Gross and discount are added
                     // only on the first row of each record, matching the blanking in the body.
                     // This depends on duplicates arriving next to each other, and this query has
                     // no ORDER BY.
-                    if (lLastOrderID != rsSums.Fields["hiddenRecordID"].lValue 
-                        || sLastEntity != rsSums.Fields["hiddenEntity"].sValue)
+                    if (lLastOrderID != rsSums.get_Fields("hiddenRecordID").lValue 
+                        || sLastEntity != rsSums.get_Fields("hiddenEntity").sValue)
                     {
-                        cSumNet += rsSums.Fields["Net"].cValue;
-                        cSumTax += rsSums.Fields["TaxValue"].cValue;
-                        cSumGross += rsSums.Fields["Gross"].cValue;
-                        cSumCashDiscount += rsSums.Fields["SumCashDiscount"].cValue;
+                        cSumNet += rsSums.get_Fields("Net").cValue;
+                        cSumTax += rsSums.get_Fields("TaxValue").cValue;
+                        cSumGross += rsSums.get_Fields("Gross").cValue;
+                        cSumCashDiscount += rsSums.get_Fields("SumCashDiscount").cValue;
                     }
-                    sLastEntity = rsSums.Fields["hiddenEntity"].sValue;
-                    lLastOrderID = rsSums.Fields["hiddenRecordID"].lValue;
+                    sLastEntity = rsSums.get_Fields("hiddenEntity").sValue;
+                    lLastOrderID = rsSums.get_Fields("hiddenRecordID").lValue;
                     rsSums.MoveNext();
                 }
 

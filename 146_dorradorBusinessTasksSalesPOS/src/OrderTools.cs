@@ -1,12 +1,12 @@
 using System;
 using System.Collections.Generic;
-using dorrador.BusinessTasks.Inventory;
 using dorrador.BusinessTasks.Sales.Orders;
 using dorrador.FrontendApp.AspSalesTools;
 using dorrador.FrontendApp.Print;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
+using SalesOrderInfo = dorrador.FrontendApp.AspSalesTools.SalesOrderInfo;
 
 namespace dorrador.BusinessTasks.Sales.POS
 {
@@ -25,22 +25,22 @@ namespace dorrador.BusinessTasks.Sales.POS
             // JSON Objekt "Order"
             Dictionary<string, object> lstOrder = new Dictionary<string, object>();
             lstOrder.Add("OrderID", oOrder.lOrderID);
-            lstOrder.Add("OrderNumber", oOrder.oMember.sProp("OrderNumber"));
-            lstOrder.Add("OrderDate", oOrder.oMember.dtProp("OrderDate"));
-            lstOrder.Add("CustomerID", oOrder.oMember.lProp("CustomerID"));
-            lstOrder.Add("CustomerNumber", oOrder.oMember.sProp("CustomerNumber"));
-            lstOrder.Add("Name1", oOrder.oMember.sProp("Name1"));
-            lstOrder.Add("Name2", oOrder.oMember.sProp("Name2"));
-            lstOrder.Add("CurrUnit", oOrder.oMember.sProp("CurrUnit"));
-            lstOrder.Add("OrderSum", DataTypeFunctions.gsFormatNumber(oOrder.oMember.cProp("OrderSum"), 2));
-            lstOrder.Add("OrderSumGross", DataTypeFunctions.gsFormatNumber(oOrder.oMember.cProp("OrderSumGross"), 2));
-            lstOrder.Add("OrderType", oOrder.oMember.lProp("OrderType"));
-            lstOrder.Add("ReferenceOrderID", oOrder.oMember.lProp("ReferenceOrderID"));
+            lstOrder.Add("OrderNumber", oOrder.oMember.get_sProp("OrderNumber"));
+            lstOrder.Add("OrderDate", oOrder.oMember.get_dtProp("OrderDate"));
+            lstOrder.Add("CustomerID", oOrder.oMember.get_lProp("CustomerID"));
+            lstOrder.Add("CustomerNumber", oOrder.oMember.get_sProp("CustomerNumber"));
+            lstOrder.Add("Name1", oOrder.oMember.get_sProp("Name1"));
+            lstOrder.Add("Name2", oOrder.oMember.get_sProp("Name2"));
+            lstOrder.Add("CurrUnit", oOrder.oMember.get_sProp("CurrUnit"));
+            lstOrder.Add("OrderSum", DataTypeFunctions.gsFormatNumber(oOrder.oMember.get_cProp("OrderSum"), 2));
+            lstOrder.Add("OrderSumGross", DataTypeFunctions.gsFormatNumber(oOrder.oMember.get_cProp("OrderSumGross"), 2));
+            lstOrder.Add("OrderType", oOrder.oMember.get_lProp("OrderType"));
+            lstOrder.Add("ReferenceOrderID", oOrder.oMember.get_lProp("ReferenceOrderID"));
 
             // Before-Event
             DynamicObject oBESalesPosOrderTools_gsLoadOrderParams = new DynamicObject();
-            oBESalesPosOrderTools_gsLoadOrderParams.Prop("lstOrder", lstOrder);
-            oBESalesPosOrderTools_gsLoadOrderParams.Prop("Order", oOrder);
+            oBESalesPosOrderTools_gsLoadOrderParams.set_Prop("lstOrder", lstOrder);
+            oBESalesPosOrderTools_gsLoadOrderParams.set_Prop("Order", oOrder);
             // The before-event runs before the cancel, final-saved, read-only and limit keys are
             // added, so handlers see only the basic header fields here and can still add their own
             // keys.
@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             bool bIsFinalSaved = false;
             // Any nonzero OrderState counts as final-saved. The same rule is used in
             // gbIsSalesOrderReadOnly, so the two flags agree.
-            if (oOrder.oMember.lProp("OrderState", 0) != 0) bIsFinalSaved = true;
+            if (oOrder.oMember.get_lProp("OrderState", 0) != 0) bIsFinalSaved = true;
             lstOrder.Add("IsFinalSaved", bIsFinalSaved);
 
             SalesOrderReadOnlyErrorType oSalesOrderReadOnlyErrorType = SalesOrderReadOnlyErrorType.None;
@@ -63,7 +63,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             bool bDisableOrderCompletion = false;
             string sDisableOrderCompletionMsg = string.Empty;
             // Standardkunde betroffen?
-            if (oOrder.oMember.lProp("CustomerID", 0) == POSTools.glGetSettingValue(oClientInfo, MainConfigSettings.DefaultCustomerID))
+            if (oOrder.oMember.get_lProp("CustomerID", 0) == POSTools.glGetSettingValue(oClientInfo, MainConfigSettings.DefaultCustomerID))
             {
                 // A DefaultCustomerMaxAmount of 0 (or a missing row, which falls back to 0M) means
                 // no limit for this point of sale.
@@ -75,13 +75,13 @@ namespace dorrador.BusinessTasks.Sales.POS
                     // The limit is compared against the gross sum in the internal currency. For
                     // example, a limit of 1000 and a receipt of 1200 in another currency that
                     // converts to 950 internally does not block completion.
-                    decimal cAmount = oOrder.oMember.cProp("OrderSumGross");
+                    decimal cAmount = oOrder.oMember.get_cProp("OrderSumGross");
                     string sInternalCurrUnit = GeneralProperties.gsGetGeneralProperty(oClientInfo, "InternalCurrUnit");
                     // Betrag zu Basiswährung umrechnen falls Beleg eine andere Währung hat
-                    if (sInternalCurrUnit != oOrder.oMember.sProp("CurrUnit"))
-                        cAmount = Currencies.gcCurrConvert(oClientInfo, cAmount, oOrder.oMember.dtProp("BookingDate"),
-                            oOrder.oMember.sProp("CurrUnit"),
-                            oOrder.oMember.dProp("CurrRate"), sInternalCurrUnit);
+                    if (sInternalCurrUnit != oOrder.oMember.get_sProp("CurrUnit"))
+                        cAmount = Currencies.gcCurrConvert(oClientInfo, cAmount, oOrder.oMember.get_dtProp("BookingDate"),
+                            oOrder.oMember.get_sProp("CurrUnit"),
+                            oOrder.oMember.get_dProp("CurrRate"), sInternalCurrUnit);
                     // Höchstbetrag überschritten?
                     if (cAmount > cDefMaxAmount)
                     {
@@ -96,23 +96,23 @@ namespace dorrador.BusinessTasks.Sales.POS
 
             #region Tax/Charges
 
-            string sLang = oOrder.oMember.sProp("Language");
+            string sLang = oOrder.oMember.get_sProp("Language");
             string sTaxText = String.Empty;
             // A net price type gets the net tax wording and every other price type gets the gross
             // wording.
-            if (oOrder.oMember.lProp("PriceType", 0) == (int)SalesPriceType.priceNetto)
+            if (oOrder.oMember.get_lProp("PriceType", 0) == (int)SalesPriceType.priceNetto)
                 sTaxText = SalesOrderInfo.gsGetTaxInfoText(oClientInfo, true, sLang);
             else
                 sTaxText = SalesOrderInfo.gsGetTaxInfoText(oClientInfo, false, sLang);
             lstOrder.Add("TaxText", sTaxText);
-            lstOrder.Add("TaxSum", DataTypeFunctions.gsFormatNumber(oOrder.oMember.cProp("TaxSum"), 2));
+            lstOrder.Add("TaxSum", DataTypeFunctions.gsFormatNumber(oOrder.oMember.get_cProp("TaxSum"), 2));
 
             #endregion
 
             #region Customer Display
 
-            lstOrder.Add("POS_CustomerDisplay_Line1", oOrder.oMember.sProp("POS_CustomerDisplay_Line1"));
-            lstOrder.Add("POS_CustomerDisplay_Line2", oOrder.oMember.sProp("POS_CustomerDisplay_Line2"));
+            lstOrder.Add("POS_CustomerDisplay_Line1", oOrder.oMember.get_sProp("POS_CustomerDisplay_Line1"));
+            lstOrder.Add("POS_CustomerDisplay_Line2", oOrder.oMember.get_sProp("POS_CustomerDisplay_Line2"));
 
             #endregion
 
@@ -130,27 +130,27 @@ namespace dorrador.BusinessTasks.Sales.POS
             {
                 // Lines flagged PosDeleted stay in oOrder.Positions but are left out of both the
                 // JSON and the quantity totals.
-                if (oPos.oMember.lProp("PosDeleted", 0) == 0)
+                if (oPos.oMember.get_lProp("PosDeleted", 0) == 0)
                 {
                     Dictionary<string, object> lstOrderPos = new Dictionary<string, object>();
-                    lstOrderPos.Add("OrderPosID", oPos.oMember.lProp("OrderPosID"));
-                    lstOrderPos.Add("PosType", oPos.oMember.lProp("PosType"));
-                    lstOrderPos.Add("PosNumber", oPos.oMember.lProp("PosNumber"));
-                    lstOrderPos.Add("ProductID", oPos.oMember.sProp("ProductID"));
-                    lstOrderPos.Add("ProductNumber", oPos.oMember.sProp("ProductNumber"));
-                    lstOrderPos.Add("Name1", oPos.oMember.sProp("Name1"));
-                    lstOrderPos.Add("Name2", oPos.oMember.sProp("Name2"));
+                    lstOrderPos.Add("OrderPosID", oPos.oMember.get_lProp("OrderPosID"));
+                    lstOrderPos.Add("PosType", oPos.oMember.get_lProp("PosType"));
+                    lstOrderPos.Add("PosNumber", oPos.oMember.get_lProp("PosNumber"));
+                    lstOrderPos.Add("ProductID", oPos.oMember.get_sProp("ProductID"));
+                    lstOrderPos.Add("ProductNumber", oPos.oMember.get_sProp("ProductNumber"));
+                    lstOrderPos.Add("Name1", oPos.oMember.get_sProp("Name1"));
+                    lstOrderPos.Add("Name2", oPos.oMember.get_sProp("Name2"));
                     lstOrderPos.Add("Matchcode", DataMethods.gsGetDBValue(oClientInfo, "Matchcode",
-                        "tdProducts", "ProductID=" + oPos.oMember.lProp("ProductID")));
-                    lstOrderPos.Add("Quantity", oPos.oMember.cProp("Quantity").ToString());
-                    lstOrderPos.Add("Unit", oPos.oMember.sProp("Unit").ToString());
-                    lstOrderPos.Add("Discount", DataTypeFunctions.gsFormatNumber(oPos.oMember.cProp("Discount"), 2));
-                    lstOrderPos.Add("Price", DataTypeFunctions.gsFormatNumber(oPos.oMember.cProp("Price"), 2));
+                        "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID")));
+                    lstOrderPos.Add("Quantity", oPos.oMember.get_cProp("Quantity").ToString());
+                    lstOrderPos.Add("Unit", oPos.oMember.get_sProp("Unit").ToString());
+                    lstOrderPos.Add("Discount", DataTypeFunctions.gsFormatNumber(oPos.oMember.get_cProp("Discount"), 2));
+                    lstOrderPos.Add("Price", DataTypeFunctions.gsFormatNumber(oPos.oMember.get_cProp("Price"), 2));
                     // PriceS and DiscountS are added together, so the shown value is the line
                     // price before the line discount.
-                    lstOrderPos.Add("PriceS", DataTypeFunctions.gsFormatNumber(oPos.oMember.cProp("PriceS") + oPos.oMember.cProp("DiscountS"), 2));
-                    lstOrderPos.Add("CouponNumberID", oPos.oMember.lProp("CouponNumberID"));
-                    lstOrderPos.Add("PosIndex", oPos.oMember.lProp("PosIndex"));
+                    lstOrderPos.Add("PriceS", DataTypeFunctions.gsFormatNumber(oPos.oMember.get_cProp("PriceS") + oPos.oMember.get_cProp("DiscountS"), 2));
+                    lstOrderPos.Add("CouponNumberID", oPos.oMember.get_lProp("CouponNumberID"));
+                    lstOrderPos.Add("PosIndex", oPos.oMember.get_lProp("PosIndex"));
 
                     #region Combinations
 
@@ -161,8 +161,8 @@ namespace dorrador.BusinessTasks.Sales.POS
                         foreach (SalesOrderPosCombVar salesOrderPosCombVar in oSalesOrderPosComb.Variants)
                         {
                             // Add variant columns
-                            salesOrderPosCombVar.oMember.Prop("VariantDesc", DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants",
-                                                                                                             "VariantID=" + salesOrderPosCombVar.oMember.lProp("VariantID")));
+                            salesOrderPosCombVar.oMember.set_Prop("VariantDesc", DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants",
+                                                                                                             "VariantID=" + salesOrderPosCombVar.oMember.get_lProp("VariantID")));
                             // Set serial number description
                             foreach (int iiSerialNumber in salesOrderPosCombVar.SerialNumbers)
                             {
@@ -172,8 +172,8 @@ namespace dorrador.BusinessTasks.Sales.POS
                                 dicSerialNumbersOfCombination.Add(iiSerialNumber,
                                     Dictionary.gsTranslate(oClientInfo, "Seriennummer") + ": " +
                                     DataMethods.gsGetDBValue(oClientInfo, "SerialNumber", "tdSerialNumbers", "ProductID=" +
-                                                                          oSalesOrderPosComb.oMember.lProp("ProductID") + " AND IdentGroup=" + iiSerialNumber));
-                                salesOrderPosCombVar.oMember.Prop("SerialNumbersDesc", dicSerialNumbersOfCombination);
+                                                                          oSalesOrderPosComb.oMember.get_lProp("ProductID") + " AND IdentGroup=" + iiSerialNumber));
+                                salesOrderPosCombVar.oMember.set_Prop("SerialNumbersDesc", dicSerialNumbersOfCombination);
                             }
                         }
                     }
@@ -185,20 +185,20 @@ namespace dorrador.BusinessTasks.Sales.POS
                     #endregion
 
                     lstOrderPos.Add("VariantText", SalesOrderInfo.gsGetVariantsText(oClientInfo, oOrder, oPos, true));
-                    lstOrderPos.Add("HasSerialNumbers", oPos.oMember.bProp("HasSerialNumbers", false));
-                    lstOrderPos.Add("HasVariants", oPos.oMember.bProp("HasVariants", false));
-                    lstOrderPos.Add("POSIsCoupon", oPos.oMember.bProp("POSIsCoupon", false));
+                    lstOrderPos.Add("HasSerialNumbers", oPos.oMember.get_bProp("HasSerialNumbers", false));
+                    lstOrderPos.Add("HasVariants", oPos.oMember.get_bProp("HasVariants", false));
+                    lstOrderPos.Add("POSIsCoupon", oPos.oMember.get_bProp("POSIsCoupon", false));
 
                     #region Coupon
                     // Gutschein
 
-                    int lCoupons = DataMethods.glGetDBCount(oClientInfo, "tdCoupons", "InActive=0 AND ProductID=" + oPos.oMember.lProp("ProductID"));
+                    int lCoupons = DataMethods.glGetDBCount(oClientInfo, "tdCoupons", "InActive=0 AND ProductID=" + oPos.oMember.get_lProp("ProductID"));
                     if (lCoupons > 0)
                     {
                         // When several active coupons exist for the product, the flag comes from
                         // whichever single CouponID the lookup returns.
                         int lCouponID = DataMethods.glGetDBValue(oClientInfo, "CouponID", "tdCoupons",
-                            "InActive=0 AND ProductID=" + oPos.oMember.lProp("ProductID"), 0);
+                            "InActive=0 AND ProductID=" + oPos.oMember.get_lProp("ProductID"), 0);
                         lstOrderPos.Add("CouponValueFromSalesPos", DataMethods.gbGetDBValue(oClientInfo, "CouponValueFromSalesPos",
                             "tdCoupons", "CouponID=" + lCouponID, false));
                     }
@@ -213,8 +213,8 @@ namespace dorrador.BusinessTasks.Sales.POS
 
                     foreach (SalesOrderPosVar oPosVariant in oPos.Variants)
                     {
-                        oPosVariant.oMember.Prop("VariantDesc", DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants",
-                                                                                                          "VariantID=" + oPosVariant.oMember.lProp("VariantID")));
+                        oPosVariant.oMember.set_Prop("VariantDesc", DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants",
+                                                                                                          "VariantID=" + oPosVariant.oMember.get_lProp("VariantID")));
                         foreach (int iiSerialNumber in oPosVariant.SerialNumbers)
                         {
                             // Unlike the combination lookup, this lookup is also filtered by
@@ -222,32 +222,32 @@ namespace dorrador.BusinessTasks.Sales.POS
                             dicSerialNumbersOfVariant.Add(iiSerialNumber,
                                 Dictionary.gsTranslate(oClientInfo, "Seriennummer") + ": " +
                                 DataMethods.gsGetDBValue(oClientInfo, "SerialNumber", "tdSerialNumbers", "ProductID=" +
-                                                                      oPos.oMember.lProp("ProductID") + " AND IdentGroup=" + iiSerialNumber + " AND VariantID=" + oPosVariant.oMember.lProp("VariantID")));
-                            oPosVariant.oMember.Prop("SerialNumbersDesc", dicSerialNumbersOfVariant);
+                                                                      oPos.oMember.get_lProp("ProductID") + " AND IdentGroup=" + iiSerialNumber + " AND VariantID=" + oPosVariant.oMember.get_lProp("VariantID")));
+                            oPosVariant.oMember.set_Prop("SerialNumbersDesc", dicSerialNumbersOfVariant);
                         }
                     }
                     lstOrderPos.Add("Variants", oPos.Variants);
-                    lstOrderPos.Add("PositionFlags", oPos.oMember.lProp("PositionFlags", 0));
+                    lstOrderPos.Add("PositionFlags", oPos.oMember.get_lProp("PositionFlags", 0));
 
                     // Summenaufstellung
-                    if (!oQuantityTotals.ContainsKey(oPos.oMember.sProp("Unit"))) 
-                        oQuantityTotals.Add(oPos.oMember.sProp("Unit"), 0);
+                    if (!oQuantityTotals.ContainsKey(oPos.oMember.get_sProp("Unit"))) 
+                        oQuantityTotals.Add(oPos.oMember.get_sProp("Unit"), 0);
 
-                    oQuantityTotals[oPos.oMember.sProp("Unit")] += oPos.oMember.cProp("Quantity");
+                    oQuantityTotals[oPos.oMember.get_sProp("Unit")] += oPos.oMember.get_cProp("Quantity");
 
                     # region Newestitemstyle
                     // The key is only added when true, so the client has to treat a missing
                     // NewestItemStyle as false.
-                    if (oPos.oMember.bProp("NewestItemStyle", false))
+                    if (oPos.oMember.get_bProp("NewestItemStyle", false))
                     {
                         lstOrderPos.Add("NewestItemStyle", true);
                     }
                     #endregion
 
                     DynamicObject oBESalesPosOrderTools_gsLoadOrderAddPos = new DynamicObject();
-                    oBESalesPosOrderTools_gsLoadOrderAddPos.Prop("Dic", lstOrderPos);
-                    oBESalesPosOrderTools_gsLoadOrderAddPos.Prop("Order", oOrder);
-                    oBESalesPosOrderTools_gsLoadOrderAddPos.Prop("Pos", oPos);
+                    oBESalesPosOrderTools_gsLoadOrderAddPos.set_Prop("Dic", lstOrderPos);
+                    oBESalesPosOrderTools_gsLoadOrderAddPos.set_Prop("Order", oOrder);
+                    oBESalesPosOrderTools_gsLoadOrderAddPos.set_Prop("Pos", oPos);
                     // This per-line before-event runs after the line dictionary is filled and
                     // before it is placed in lstPositions, so handlers can add or change keys of
                     // this line.
@@ -258,13 +258,13 @@ namespace dorrador.BusinessTasks.Sales.POS
                     int iPosIndexClonedItem = 0;
                     // NewestItemOrder puts the line at index 0 unless the clone logic below
                     // chooses another index.
-                    if (oPos.oMember.bProp("NewestItemOrder", false))
+                    if (oPos.oMember.get_bProp("NewestItemOrder", false))
                     {
                         bInsertItemToTop = true;
                     }
                     // Only the exact value 16 counts as cloned. A PositionFlags value with 16
                     // combined with other bits does not take this branch.
-                    if (oPos.oMember.lProp("PositionFlags", 0) == 16)   // Position was cloned
+                    if (oPos.oMember.get_lProp("PositionFlags", 0) == 16)   // Position was cloned
                     {
                         int iCounter = 1;
                         // iCounter is the 1-based position of the referenced line, which is the
@@ -275,7 +275,7 @@ namespace dorrador.BusinessTasks.Sales.POS
                         {
                             // The reference line must already be in lstPositions, that is, earlier
                             // in oOrder.Positions and not deleted, or no match is found.
-                            if ((int)dicPosition["OrderPosID"] == oPos.oMember.lProp("LinkedRefPosID", 0))
+                            if ((int)dicPosition["OrderPosID"] == oPos.oMember.get_lProp("LinkedRefPosID", 0))
                             {
                                 iPosIndexClonedItem = iCounter;
                                 bInsertItemToTop = true;
@@ -345,7 +345,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             {
                 Dictionary<string, object> lstOrderPayment = new Dictionary<string, object>();
 
-                int lPaymentID = oPayment.oMember.lProp("PaymentID");
+                int lPaymentID = oPayment.oMember.get_lProp("PaymentID");
                 // Payments that are not yet saved have ID 0 and get their list position instead.
                 // For example, the second unsaved payment gets 2. These numbers can clash with
                 // real IDs of saved payments.
@@ -354,19 +354,19 @@ namespace dorrador.BusinessTasks.Sales.POS
 
                 lstOrderPayment.Add("PaymentID", lPaymentID);
 
-                lstOrderPayment.Add("PaymentCondition", oPayment.oMember.lProp("PaymentCondition"));
-                string sCond = DataMethods.gsGetDBValue(oClientInfo, "ConditionDesc", "tdPaymentConditions", "ConditionID=" + oPayment.oMember.lProp("PaymentCondition"));
+                lstOrderPayment.Add("PaymentCondition", oPayment.oMember.get_lProp("PaymentCondition"));
+                string sCond = DataMethods.gsGetDBValue(oClientInfo, "ConditionDesc", "tdPaymentConditions", "ConditionID=" + oPayment.oMember.get_lProp("PaymentCondition"));
                 lstOrderPayment.Add("PaymentConditionDesc", Dictionary.gsTranslateUserLanguage(oClientInfo, sCond));
 
-                lstOrderPayment.Add("PaymentSum", DataTypeFunctions.gsFormatNumber(oPayment.oMember.cProp("PaymentSum"), 2));
-                lstOrderPayment.Add("POSPaymentGiven", DataTypeFunctions.gsFormatNumber(oPayment.oMember.cProp("POSPaymentGiven"), 2));
-                lstOrderPayment.Add("IsDefault", oPayment.oMember.bProp("IsDefault", false));
+                lstOrderPayment.Add("PaymentSum", DataTypeFunctions.gsFormatNumber(oPayment.oMember.get_cProp("PaymentSum"), 2));
+                lstOrderPayment.Add("POSPaymentGiven", DataTypeFunctions.gsFormatNumber(oPayment.oMember.get_cProp("POSPaymentGiven"), 2));
+                lstOrderPayment.Add("IsDefault", oPayment.oMember.get_bProp("IsDefault", false));
 
                 // Wechselgeld
-                decimal cBackMoney = oPayment.oMember.cProp("POSPaymentGiven") - oPayment.oMember.cProp("PaymentSum");
+                decimal cBackMoney = oPayment.oMember.get_cProp("POSPaymentGiven") - oPayment.oMember.get_cProp("PaymentSum");
                 // With no amount given (0), the change is sent as an empty string rather than a
                 // negative number.
-                if (oPayment.oMember.cProp("POSPaymentGiven") != 0)
+                if (oPayment.oMember.get_cProp("POSPaymentGiven") != 0)
                 {
                     lstOrderPayment.Add("POSBackMoney", DataTypeFunctions.gsFormatNumber(cBackMoney, 2));
                 }
@@ -379,14 +379,14 @@ namespace dorrador.BusinessTasks.Sales.POS
 
                 // Passing the receipt currency selects the single cash condition of that
                 // currency's POS account, not any cash condition of the point of sale.
-                if (gbIsCashPaymentCondition(oClientInfo, oPayment.oMember.lProp("PaymentCondition"), oOrder.oMember.sProp("CurrUnit")))
+                if (gbIsCashPaymentCondition(oClientInfo, oPayment.oMember.get_lProp("PaymentCondition"), oOrder.oMember.get_sProp("CurrUnit")))
                 {
                     lstOrderPayment.Add("IsCashPayment", true);
 
                     // The amount given is required only when the point of sale demands it, the
                     // receipt has lines, and this cash payment has a nonzero sum. Zero-sum cash
                     // payments never block completion.
-                    if (bPOSPaymentGivenRequired && oPayment.oMember.cProp("POSPaymentGiven") == 0 && oOrder.Positions.lCount() > 0 && oPayment.oMember.cProp("PaymentSum") != 0)
+                    if (bPOSPaymentGivenRequired && oPayment.oMember.get_cProp("POSPaymentGiven") == 0 && oOrder.Positions.lCount() > 0 && oPayment.oMember.get_cProp("PaymentSum") != 0)
                     // unbar kassierter Betrag
                     {
                         bPOSPaymentGivenMissing = true;
@@ -403,12 +403,12 @@ namespace dorrador.BusinessTasks.Sales.POS
                 // A payment with a nonzero sum whose condition has no impersonal account mapping,
                 // either for this point of sale or for all of them (PointOfSaleID=0), blocks
                 // completion without any message.
-                if (oPayment.oMember.cProp("PaymentSum") != 0)
+                if (oPayment.oMember.get_cProp("PaymentSum") != 0)
                 {
                     if (DataMethods.glGetDBCount(oClientInfo, "tdPOSPaymentConditionImpersonalAccounts",
                             "(PointOfSaleID=" + POSTools.glGetCurrentPointOfSaleID(oClientInfo) +
                             " OR PointOfSaleID=0)  AND ConditionID=" +
-                            oPayment.oMember.lProp("PaymentCondition")) == 0)
+                            oPayment.oMember.get_lProp("PaymentCondition")) == 0)
                     {
                         bDisableOrderCompletion = true;
                     }
@@ -431,12 +431,12 @@ namespace dorrador.BusinessTasks.Sales.POS
                 if (bIsPOSTerminalActivated &&
                     (iPaymentRouterVersion >= 2 || (iPaymentRouterVersion < 2 && !bIsCancelOrder)))
                 {
-                    if (gbIsPOSTerminalTransmissionPaymentCondition(oClientInfo, oPayment.oMember.lProp("PaymentCondition")))
+                    if (gbIsPOSTerminalTransmissionPaymentCondition(oClientInfo, oPayment.oMember.get_lProp("PaymentCondition")))
                     {
                         lstOrderPayment.Add("POSTerminalTransmission", true);
                         // Completed terminal payments only set the flag, and open ones are
                         // counted. A payment that is not a terminal payment is in neither.
-                        if (oPayment.oMember.bProp("POSTerminalTransmissionCompleted"))
+                        if (oPayment.oMember.get_bProp("POSTerminalTransmissionCompleted"))
                             bHasCompletedPOSTerminalTransmissionPayment = true;
                         else
                             iOpenPOSTerminalTransmissionPayments++;
@@ -444,7 +444,7 @@ namespace dorrador.BusinessTasks.Sales.POS
                 }
                 // This key is added for every payment, even when the terminal is inactive or the
                 // condition is not a terminal one.
-                lstOrderPayment.Add("POSTerminalTransmissionCompleted", oPayment.oMember.bProp("POSTerminalTransmissionCompleted"));
+                lstOrderPayment.Add("POSTerminalTransmissionCompleted", oPayment.oMember.get_bProp("POSTerminalTransmissionCompleted"));
                 
                 #endregion
 
@@ -460,27 +460,27 @@ namespace dorrador.BusinessTasks.Sales.POS
             #endregion
 
             // Shown as "number - name1", with " name2" added only when Name2 is not empty.
-            string sSelectedCustomer = oOrder.oMember.sProp("CustomerNumber") + " - " + oOrder.oMember.sProp("Name1");
-            if (oOrder.oMember.sProp("Name2").Length > 0)
+            string sSelectedCustomer = oOrder.oMember.get_sProp("CustomerNumber") + " - " + oOrder.oMember.get_sProp("Name1");
+            if (oOrder.oMember.get_sProp("Name2").Length > 0)
             {
-                sSelectedCustomer += " " + oOrder.oMember.sProp("Name2");
+                sSelectedCustomer += " " + oOrder.oMember.get_sProp("Name2");
             }
             lstOrder.Add("SelectedCustomer", sSelectedCustomer);
 
             // The LEFT JOIN keeps a customer without an address row, and the e-mail then comes
             // back empty from the lookup.
-            string sCustomerEMail = DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdCustomers c LEFT JOIN tdAddresses a ON a.AddressID = c.AddressID", "c.CustomerID = " + oOrder.oMember.sProp("CustomerID"));
+            string sCustomerEMail = DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdCustomers c LEFT JOIN tdAddresses a ON a.AddressID = c.AddressID", "c.CustomerID = " + oOrder.oMember.get_sProp("CustomerID"));
             lstOrder.Add("EMail", sCustomerEMail);
 
             #region Case
 
             // The case keys are added only for a positive SupportCaseID. SelectedSupportCase is
             // left out when the case row is not found.
-            if (oOrder.oMember.lProp("SupportCaseID", 0) > 0)
+            if (oOrder.oMember.get_lProp("SupportCaseID", 0) > 0)
             {
-                lstOrder.Add("SupportCaseID", oOrder.oMember.lProp("SupportCaseID", 0));
+                lstOrder.Add("SupportCaseID", oOrder.oMember.get_lProp("SupportCaseID", 0));
                 Recordset rsCase = DataMethods.grsGetDBRecordset(oClientInfo, "CaseNumber, CaseDesc", "tdSupportCases",
-                    "CaseID=" + oOrder.oMember.lProp("SupportCaseID", 0));
+                    "CaseID=" + oOrder.oMember.get_lProp("SupportCaseID", 0));
                 if (!rsCase.EOF)
                     lstOrder.Add("SelectedSupportCase",
                         rsCase["CaseNumber"].sValue + " - " + rsCase["CaseDesc"].sValue);
@@ -495,9 +495,9 @@ namespace dorrador.BusinessTasks.Sales.POS
 
             // After-Event
             DynamicObject oSalesPosOrderTools_gsLoadOrderParams = new DynamicObject();
-            oSalesPosOrderTools_gsLoadOrderParams.Prop("lstOrder", lstOrder);
-            oSalesPosOrderTools_gsLoadOrderParams.Prop("Order", oOrder);
-            oSalesPosOrderTools_gsLoadOrderParams.Prop("Alert", oAlert);
+            oSalesPosOrderTools_gsLoadOrderParams.set_Prop("lstOrder", lstOrder);
+            oSalesPosOrderTools_gsLoadOrderParams.set_Prop("Order", oOrder);
+            oSalesPosOrderTools_gsLoadOrderParams.set_Prop("Alert", oAlert);
             // The after-event runs before serialization, so handlers can still change lstOrder,
             // including DisableOrderCompletion.
             SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesPosOrderTools", "gsLoadOrder", "", oSalesPosOrderTools_gsLoadOrderParams);
@@ -602,7 +602,7 @@ namespace dorrador.BusinessTasks.Sales.POS
 
             // After-Event
             DynamicObject oParam = new DynamicObject();
-            oParam.Prop("RecordSet", rsPayConds);
+            oParam.set_Prop("RecordSet", rsPayConds);
             SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesPOSOrderTools", "grsGetPaymentConditions", "", oParam);
 
             return rsPayConds;
@@ -632,15 +632,15 @@ namespace dorrador.BusinessTasks.Sales.POS
 
                 // Additional logic for inside-extensions to override OrderType / CustomerId / ...
                 DynamicObject oBESalesPOS_CreateNewOrder_gbNew = new DynamicObject();
-                oBESalesPOS_CreateNewOrder_gbNew.Prop("OrderType", lOrderType);
-                oBESalesPOS_CreateNewOrder_gbNew.Prop("CustomerID", lCustomerId);
-                oBESalesPOS_CreateNewOrder_gbNew.Prop("POSPointOfSaleID", lPointOfSaleID);
-                oBESalesPOS_CreateNewOrder_gbNew.Prop("SalesOrder", oSalesOrder);
+                oBESalesPOS_CreateNewOrder_gbNew.set_Prop("OrderType", lOrderType);
+                oBESalesPOS_CreateNewOrder_gbNew.set_Prop("CustomerID", lCustomerId);
+                oBESalesPOS_CreateNewOrder_gbNew.set_Prop("POSPointOfSaleID", lPointOfSaleID);
+                oBESalesPOS_CreateNewOrder_gbNew.set_Prop("SalesOrder", oSalesOrder);
                 SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesPOS", "CreateNewOrder", "", oBESalesPOS_CreateNewOrder_gbNew);
                 // The before-event may replace OrderType and CustomerID, so both are read back
                 // from the event object.
-                lOrderType = oBESalesPOS_CreateNewOrder_gbNew.lProp("OrderType");
-                lCustomerId = oBESalesPOS_CreateNewOrder_gbNew.lProp("CustomerID");
+                lOrderType = oBESalesPOS_CreateNewOrder_gbNew.get_lProp("OrderType");
+                lCustomerId = oBESalesPOS_CreateNewOrder_gbNew.get_lProp("CustomerID");
 
                 // An order type of 0, from the settings or the event, falls back to the standard
                 // POS order type.
@@ -664,13 +664,13 @@ namespace dorrador.BusinessTasks.Sales.POS
                     // A rate of 0 means the point of sale has no fixed rate for this currency, so
                     // the rate for the order date is used instead.
                     if (dCurrrate.Equals(0)) // Wechselkurs aus den Grundlagen nicht vorhanden
-                        dCurrrate = Currencies.gdCurrRate(oClientInfo, oSalesOrder.oMember.dtProp("OrderDate"), sCurrUnit);
+                        dCurrrate = Currencies.gdCurrRate(oClientInfo, oSalesOrder.oMember.get_dtProp("OrderDate"), sCurrUnit);
                     if (!SalesOrderMethods.gbChangeCurrency(oClientInfo, oSalesOrder, sCurrUnit, dCurrrate)) throw new POSProcessException("Fehler beim Setzen der Währung");
                 }
 
                 int lEmployeeID = POSTools.glGetEmployeeID(oClientInfo);
-                if (lEmployeeID > 0) oSalesOrder.oMember.Prop("EmployeeID", lEmployeeID);
-                oSalesOrder.oMember.Prop("POSPointOfSaleID", lPointOfSaleID);
+                if (lEmployeeID > 0) oSalesOrder.oMember.set_Prop("EmployeeID", lEmployeeID);
+                oSalesOrder.oMember.set_Prop("POSPointOfSaleID", lPointOfSaleID);
 
                 // Preisart aus Grundlagen holen
                 int lPriceType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdPOSPointOfSales", "PointOfSaleID=" + lPointOfSaleID, 0);
@@ -685,16 +685,16 @@ namespace dorrador.BusinessTasks.Sales.POS
                 // receipt's current CurrUnit. An account of 0 leaves the default payment
                 // unchanged.
                 int lImpAccount = POSTools.glGetPaymentConditionImpersonalAccount(oClientInfo,
-                    lDefaultCond, oSalesOrder.oMember.sProp("CurrUnit"));
-                if (lImpAccount != 0) oSalesOrder.Payments.oDefaultPayment.oMember.Prop("PaymentAccountID", lImpAccount);
+                    lDefaultCond, oSalesOrder.oMember.get_sProp("CurrUnit"));
+                if (lImpAccount != 0) oSalesOrder.Payments.oDefaultPayment.oMember.set_Prop("PaymentAccountID", lImpAccount);
 
                 // ReferenzText belegen
                 string sRefText = DataMethods.gsGetDBValue(oClientInfo, "PointOfSaleDesc", "tdPOSPointOfSales", "PointOfSaleID=" + lPointOfSaleID);
-                if (sRefText.Length > 0) oSalesOrder.oMember.Prop("ReferenceText", sRefText);
+                if (sRefText.Length > 0) oSalesOrder.oMember.set_Prop("ReferenceText", sRefText);
                 
                 // Only fills DivisionNr when nothing before this point has set it.
-                if (oSalesOrder.oMember.lProp("DivisionNr", 0) == 0)
-                    oSalesOrder.oMember.Prop("DivisionNr", oClientInfo.oClientProperties.lDivisionNr);
+                if (oSalesOrder.oMember.get_lProp("DivisionNr", 0) == 0)
+                    oSalesOrder.oMember.set_Prop("DivisionNr", oClientInfo.oClientProperties.lDivisionNr);
 
                 // A new receipt starts with no terminal payment in process. Otherwise a flag left
                 // over from an earlier receipt would make gbIsSalesOrderReadOnly lock this one.
@@ -740,8 +740,8 @@ namespace dorrador.BusinessTasks.Sales.POS
 
             // Before-Event
             DynamicObject oBESalesPOS_gbSaveSalesOrder = new DynamicObject();
-            oBESalesPOS_gbSaveSalesOrder.Prop("SalesOrder", oSalesOrder);
-            oBESalesPOS_gbSaveSalesOrder.Prop("Final", bFinal);
+            oBESalesPOS_gbSaveSalesOrder.set_Prop("SalesOrder", oSalesOrder);
+            oBESalesPOS_gbSaveSalesOrder.set_Prop("Final", bFinal);
             SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesPOS", "SaveSalesOrder", "", oBESalesPOS_gbSaveSalesOrder);
 
             // A return of 0 means the save failed. The order's own Message, when present, is
@@ -749,7 +749,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             if (SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oSalesOrder, bFinal) == 0)
             {
                 string sMsg = Dictionary.gsTranslate(oClientInfo, "Der Beleg konnte nicht gespeichert werden: ");
-                if (oSalesOrder.oMember.sProp("Message").bIsNotNullOrEmpty()) sMsg += oSalesOrder.oMember.sProp("Message");
+                if (oSalesOrder.oMember.get_sProp("Message").bIsNotNullOrEmpty()) sMsg += oSalesOrder.oMember.get_sProp("Message");
                 throw new POSProcessException(sMsg);
             }
             return oSalesOrder;
@@ -800,7 +800,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             bool bIsReadOnly = false;
 
             bool bIsFinalSaved = false;
-            if (oSalesOrder.oMember.lProp("OrderState", 0) != 0) bIsFinalSaved = true;
+            if (oSalesOrder.oMember.get_lProp("OrderState", 0) != 0) bIsFinalSaved = true;
             if (bIsFinalSaved)
             {
                 oSalesOrderReadOnlyErrorType = SalesOrderReadOnlyErrorType.IsFinalSaved;
@@ -814,9 +814,9 @@ namespace dorrador.BusinessTasks.Sales.POS
                 // payments are still open.
                 foreach (SalesOrderPayment oPayment in oSalesOrder.Payments)
                 {
-                    if (gbIsPOSTerminalTransmissionPaymentCondition(oClientInfo, oPayment.oMember.lProp("PaymentCondition", 0)))
+                    if (gbIsPOSTerminalTransmissionPaymentCondition(oClientInfo, oPayment.oMember.get_lProp("PaymentCondition", 0)))
                     {
-                        if (oPayment.oMember.bProp("POSTerminalTransmissionCompleted", false))
+                        if (oPayment.oMember.get_bProp("POSTerminalTransmissionCompleted", false))
                         {
                             oSalesOrderReadOnlyErrorType = SalesOrderReadOnlyErrorType.HasCompletedPOSTerminalPayments;
                             return true;
@@ -839,14 +839,14 @@ namespace dorrador.BusinessTasks.Sales.POS
 
             // After-Event
             DynamicObject oParamGbIsSalesOrderReadOnly = new DynamicObject();
-            oParamGbIsSalesOrderReadOnly.Prop("IsReadOnly", bIsReadOnly);
-            oParamGbIsSalesOrderReadOnly.Prop("SalesOrder", oSalesOrder);
-            oParamGbIsSalesOrderReadOnly.Prop("SalesOrderReadOnlyErrorType", oSalesOrderReadOnlyErrorType);
+            oParamGbIsSalesOrderReadOnly.set_Prop("IsReadOnly", bIsReadOnly);
+            oParamGbIsSalesOrderReadOnly.set_Prop("SalesOrder", oSalesOrder);
+            oParamGbIsSalesOrderReadOnly.set_Prop("SalesOrderReadOnlyErrorType", oSalesOrderReadOnlyErrorType);
             SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesPOSOrderTools", "IsSalesOrderReadOnly", "", oParamGbIsSalesOrderReadOnly);
             // The after-event may change both the result and the error type. The caller gets those
             // changed values.
-            bIsReadOnly = oParamGbIsSalesOrderReadOnly.bProp("IsReadOnly");
-            oSalesOrderReadOnlyErrorType = (SalesOrderReadOnlyErrorType)oParamGbIsSalesOrderReadOnly.oProp("SalesOrderReadOnlyErrorType");
+            bIsReadOnly = oParamGbIsSalesOrderReadOnly.get_bProp("IsReadOnly");
+            oSalesOrderReadOnlyErrorType = (SalesOrderReadOnlyErrorType)oParamGbIsSalesOrderReadOnly.get_oProp("SalesOrderReadOnlyErrorType");
             return bIsReadOnly;
         }
 
@@ -906,8 +906,8 @@ namespace dorrador.BusinessTasks.Sales.POS
         public static bool gbIsCancelOrder(ClientInfo oClientInfo, SalesOrder oSalesOrder)
         {
             bool bIsCancelOrder = false;
-            if (oSalesOrder.oMember.lProp("OrderType", 0) == POSTools.glGetSettingValue(oClientInfo, MainConfigSettings.OrderTypeCancel) ||
-                oSalesOrder.oMember.lProp("OrderType", 0) == POSTools.glGetSettingValue(oClientInfo, MainConfigSettings.OrderTypeCancelInvoice))
+            if (oSalesOrder.oMember.get_lProp("OrderType", 0) == POSTools.glGetSettingValue(oClientInfo, MainConfigSettings.OrderTypeCancel) ||
+                oSalesOrder.oMember.get_lProp("OrderType", 0) == POSTools.glGetSettingValue(oClientInfo, MainConfigSettings.OrderTypeCancelInvoice))
                 bIsCancelOrder = true;
 
             return bIsCancelOrder;
@@ -926,12 +926,12 @@ namespace dorrador.BusinessTasks.Sales.POS
             Recordset rsDefSalesOrderValues = DataMethods.grsGetDBRecordset(oClientInfo, sDefSalesOrderValues, "tdPosPointOfSales", "PointOfSaleID=" + lPointOfSaleID, "", "");
             if (!rsDefSalesOrderValues.EOF)
             {
-                if (rsDefSalesOrderValues["SalesOrderReferenceText"].sValue.bIsNotNullOrEmpty()) oSalesOrder.oMember.Prop("ReferenceText", rsDefSalesOrderValues["SalesOrderReferenceText"].sValue);
-                if (rsDefSalesOrderValues["SalesOrderReferenceSign"].sValue.bIsNotNullOrEmpty()) oSalesOrder.oMember.Prop("ReferenceSign", rsDefSalesOrderValues["SalesOrderReferenceSign"].sValue);
-                if (rsDefSalesOrderValues["SalesOrderReferenceOrderNumber"].sValue.bIsNotNullOrEmpty()) oSalesOrder.oMember.Prop("ReferenceOrderNumber", rsDefSalesOrderValues["SalesOrderReferenceOrderNumber"].sValue);
-                if (rsDefSalesOrderValues["SalesOrderReferenceDate"].bValue) oSalesOrder.oMember.Prop("ReferenceDate", System.DateTime.Today);
-                if (rsDefSalesOrderValues["SalesOrderShipmentCondition"].sValue.bIsNotNullOrEmpty()) oSalesOrder.oMember.Prop("ShipmentCondition", rsDefSalesOrderValues["SalesOrderShipmentCondition"].sValue);
-                if (rsDefSalesOrderValues["SalesOrderSource"].sValue.bIsNotNullOrEmpty()) oSalesOrder.oMember.Prop("OrderSource", rsDefSalesOrderValues["SalesOrderSource"].sValue);
+                if (rsDefSalesOrderValues["SalesOrderReferenceText"].sValue.bIsNotNullOrEmpty()) oSalesOrder.oMember.set_Prop("ReferenceText", rsDefSalesOrderValues["SalesOrderReferenceText"].sValue);
+                if (rsDefSalesOrderValues["SalesOrderReferenceSign"].sValue.bIsNotNullOrEmpty()) oSalesOrder.oMember.set_Prop("ReferenceSign", rsDefSalesOrderValues["SalesOrderReferenceSign"].sValue);
+                if (rsDefSalesOrderValues["SalesOrderReferenceOrderNumber"].sValue.bIsNotNullOrEmpty()) oSalesOrder.oMember.set_Prop("ReferenceOrderNumber", rsDefSalesOrderValues["SalesOrderReferenceOrderNumber"].sValue);
+                if (rsDefSalesOrderValues["SalesOrderReferenceDate"].bValue) oSalesOrder.oMember.set_Prop("ReferenceDate", System.DateTime.Today);
+                if (rsDefSalesOrderValues["SalesOrderShipmentCondition"].sValue.bIsNotNullOrEmpty()) oSalesOrder.oMember.set_Prop("ShipmentCondition", rsDefSalesOrderValues["SalesOrderShipmentCondition"].sValue);
+                if (rsDefSalesOrderValues["SalesOrderSource"].sValue.bIsNotNullOrEmpty()) oSalesOrder.oMember.set_Prop("OrderSource", rsDefSalesOrderValues["SalesOrderSource"].sValue);
             }
         }
 

@@ -64,7 +64,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 {
                     // A nonzero StockSessionID means processing has started, so the cancel is
                     // refused and the transaction opened above is rolled back.
-                    int lSessionID = DataMethods.glGetDBValue(oClientinfo, "StockSessionID", "tdInventory", "InventoryID=" + lInventoryID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    int lSessionID = DataMethods.glGetDBValue(oClientinfo, "StockSessionID", "tdInventory", "InventoryID=" + lInventoryID.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if(lSessionID != 0)
                     {
                         oClientinfo.oDataConn.gbRollbackTrans(oClientinfo);

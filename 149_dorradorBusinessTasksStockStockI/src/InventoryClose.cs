@@ -199,7 +199,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
             string sInventoryDesc = DataMethods.gsGetDBValue(oClientinfo, "InventoryDesc", "tdInventory", "InventoryID=" + lInventoryID.ToString());
 
             oSession.oProperties.set_Prop("SessionDesc", StringFunctions.Left(Dictionary.gsTranslate(oClientinfo, "Inventur:") + sInventoryDesc, 50));
-            oSession.oProperties.set_Prop("ProcessMode", StockSession.EnumProcessMode.wfProcessModeNone);
+            oSession.oProperties.set_Prop("ProcessMode", StockMovement.PublicEnums.wfEnumStockProcessModes.wfStockProcessModeBatch);
             oSession.oProperties.set_Prop("UserName", oClientinfo.oClientProperties.sCurrentUser);
             oSession.oProperties.set_Prop("EditDate", System.DateTime.Now);
             oSession.oProperties.set_Prop("MovementDate", System.DateTime.Now);
@@ -282,14 +282,14 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
             oSessProps.set_Prop("Quantity", cQuantityFinal);
             oSessProps.set_Prop("Unit", sUnit);
             oSessProps.set_Prop("Price", cPrice);
-            oSessProps.set_Prop("ProcessMode", StockSession.EnumProcessMode.wfProcessModeNone);
+            oSessProps.set_Prop("ProcessMode", StockMovement.PublicEnums.wfEnumStockProcessModes.wfStockProcessModeBatch);
             // Remove movements take stock from the warehouse as source, and all other types book
             // it into the warehouse as target.
             if (lType == wfEnumInventoryMovementType.wfInventoryMovementTypeRemove)
                 oSessProps.set_Prop("SourceWarehouseID", lWarehouseID);
             else
                 oSessProps.set_Prop("TargetWarehouseID", lWarehouseID);
-            oSessProps.set_Prop("PosState", StockSessionPos.EnumPosState.wfPosStateNone);
+            oSessProps.set_Prop("PosState", StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved);
             oSessProps.set_Prop("SetNegative", -1);
             oSessProps.set_Prop("ReferenceInfo", lPosID);
             oSessProps.set_Prop("ReferenceEntity", "InventoryPos");
@@ -305,7 +305,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
 
             }
 
-            if (oSessPos.oProperties.get_cProp("Quantity", 0.0m) != decimal.Zero)
+            if (oSessPos.oProperties["Quantity", 0.0m] != decimal.Zero)
                 oSession.oSessionPositions.bAdd(oSessPos);
 
             oSessPos = null;
@@ -346,12 +346,12 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 oSessProps1.set_Prop("Quantity", cQuantityFinal);
                 oSessProps1.set_Prop("Unit", sUnit);
                 oSessProps1.set_Prop("Price", cPrice);
-                oSessProps1.set_Prop("ProcessMode", StockSession.EnumProcessMode.wfProcessModeNone);
+                oSessProps1.set_Prop("ProcessMode", StockMovement.PublicEnums.wfEnumStockProcessModes.wfStockProcessModeBatch);
                 if (lType == wfEnumInventoryMovementType.wfInventoryMovementTypeRemove)
                     oSessProps1.set_Prop("SourceWarehouseID", lWarehouseID);
                 else
                     oSessProps1.set_Prop("TargetWarehouseID", lWarehouseID);
-                oSessProps1.set_Prop("PosState", StockSessionPos.EnumPosState.wfPosStateNone);
+                oSessProps1.set_Prop("PosState", StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved);
                 oSessProps1.set_Prop("SetNegative", -1);
                 oSessProps1.set_Prop("ReferenceInfo", lPosID);
                 oSessProps1.set_Prop("ReferenceEntity", "InventoryPos");
@@ -364,7 +364,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
 
                 }
 
-                if (oSessPos.oProperties.get_cProp("Quantity", 0.0m) != decimal.Zero)
+                if (oSessPos.oProperties["Quantity", 0.0m] != decimal.Zero)
                     oSession.oSessionPositions.bAdd(oSessPos);
                 oSessPos = null;
             }
@@ -400,9 +400,9 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 oSessProps.set_Prop("Quantity", 0);
                 oSessProps.set_Prop("Unit", "");
                 oSessProps.set_Prop("Price", 0);
-                oSessProps.set_Prop("ProcessMode", StockSession.EnumProcessMode.wfProcessModeNone);
+                oSessProps.set_Prop("ProcessMode", StockMovement.PublicEnums.wfEnumStockProcessModes.wfStockProcessModeBatch);
                 oSessProps.set_Prop("SourceWarehouseID", lWarehouseID);
-                oSessProps.set_Prop("PosState", StockSessionPos.EnumPosState.wfPosStateNone);
+                oSessProps.set_Prop("PosState", StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved);
                 oSessProps.set_Prop("SetNegative", -1);
                 oSessProps.set_Prop("ReferenceInfo", lPosID);
                 oSessProps.set_Prop("ReferenceEntity", "InventoryPos");
@@ -448,9 +448,9 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     oSessProps.set_Prop("Quantity", 0);
                     oSessProps.set_Prop("Unit", "");
                     oSessProps.set_Prop("Price", 0);
-                    oSessProps.set_Prop("ProcessMode", StockSession.EnumProcessMode.wfProcessModeNone);
+                    oSessProps.set_Prop("ProcessMode", StockMovement.PublicEnums.wfEnumStockProcessModes.wfStockProcessModeBatch);
                     oSessProps.set_Prop("SourceWarehouseID", lWarehouseID);
-                    oSessProps.set_Prop("PosState", StockSessionPos.EnumPosState.wfPosStateNone);
+                    oSessProps.set_Prop("PosState", StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved);
                     oSessProps.set_Prop("SetNegative", -1);
                     oSessProps.set_Prop("ReferenceInfo", lPosID);
                     oSessProps.set_Prop("ReferenceEntity", "InventoryPos");
@@ -756,7 +756,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
             // moved into the error list here before the value is cleared.
             oParams.set_Prop("ErrMessage", Sys.Data.ClientValues.gsGetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), ""));
             if (StringFunctions.Trim(oParams.get_sProp("ErrMessage", "")) != "")
-                oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
 
             Sys.Data.ClientValues.gbClearClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString());
@@ -767,7 +767,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
             if (StringFunctions.Trim(sErrors) != "")
             {
                 oParams.set_Prop("ErrMessage", oParams.get_sProp("ErrMessage", "") + StringFunctions.vbCrLf() + sErrors);
-                oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
             }
 
 
@@ -778,13 +778,13 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
             if (DataMethods2.glDBUpdate(oClientInfo, "tdInventory", sSQL, "InventoryID=" + lInventoryID.ToString()) != 1)
             {
                 oParams.set_Prop("ErrMessage", oParams.get_sProp("ErrMessage", "") + StringFunctions.vbCrLf() + sMsg[1]);
-                oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
             }
             // Reservierungen mit BME = 0 schließen
             if (!ReservationInventory.gbSetAssignAfterInventory(oClientInfo, lInventoryID))
             {
                 oParams.set_Prop("ErrMessage", oClientInfo.oErrors.sErrText());
-                oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
             }
 
@@ -917,7 +917,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 if (StringFunctions.Trim(oXMLNode.text) == "")
                 {
                     oParams.set_Prop("ErrMessage", sMsg[0]);
-                    oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                    oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -930,7 +930,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 if (StringFunctions.Trim(sErrors) != "")
                 {
                     oParams.set_Prop("ErrMessage", sErrors);
-                    oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                    oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
                 // Bewertung abfragen
@@ -1098,7 +1098,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     if (!mbAddPosition(oClientInfo, oSession, wfEnumInventoryMovementType.wfInventoryMovementTypeRemove, false, rsInfo.get_Fields("ProductID").lValue, sUnitTarget, cBalanceSystem, BasicFunctions.IIf(DataTypeFunctions.IsDBNull(rsInfo.get_Fields("AverageValue").Value), rsInfo.get_Fields("Price").cValue, rsInfo.get_Fields("AverageValue").cValue), rsInfo.get_Fields("WarehouseID").lValue, rsInfo.get_Fields("PosID").lValue, lUnitType, 1, rsInfo))
                     {
                         oParams.set_Prop("ErrMessage", Dictionary.gsTranslate(oClientInfo, "Fehler PosID:") + rsInfo.get_Fields("PosID").lValue.ToString());
-                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         Sys.Data.ClientValues.gbSetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), Sys.Data.ClientValues.gsGetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), "") + StringFunctions.vbCrLf() + oParams.get_sProp("ErrMessage", ""));
                         return true;
                     }
@@ -1108,7 +1108,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     if (!mbAddPosition(oClientInfo, oSession, wfEnumInventoryMovementType.wfInventoryMovementTypeAdd, false, rsInfo.get_Fields("ProductID").lValue, sUnitTarget, -1 * cBalanceSystem, BasicFunctions.IIf(DataTypeFunctions.IsDBNull(rsInfo.get_Fields("AverageValue").Value), rsInfo.get_Fields("Price").cValue, rsInfo.get_Fields("AverageValue").cValue), rsInfo.get_Fields("WarehouseID").lValue, rsInfo.get_Fields("PosID").lValue, lUnitType, 1, rsInfo))
                     {
                         oParams.set_Prop("ErrMessage", Dictionary.gsTranslate(oClientInfo, "Fehler PosID:") + rsInfo.get_Fields("PosID").lValue.ToString());
-                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         Sys.Data.ClientValues.gbSetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), Sys.Data.ClientValues.gsGetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), "") + StringFunctions.vbCrLf() + oParams.get_sProp("ErrMessage", ""));
                         return true;
                     }
@@ -1123,7 +1123,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     if (!mbAddPosition(oClientInfo, oSession, wfEnumInventoryMovementType.wfInventoryMovementTypeAdd, false, rsInfo.get_Fields("ProductID").lValue, sUnitTarget, cInventoryDifference, BasicFunctions.IIf(DataTypeFunctions.IsDBNull(rsInfo.get_Fields("AverageValue").Value), rsInfo.get_Fields("Price").cValue, rsInfo.get_Fields("AverageValue").cValue), rsInfo.get_Fields("WarehouseID").lValue, rsInfo.get_Fields("PosID").lValue, lUnitType, 2, rsInfo))
                     {
                         oParams.set_Prop("ErrMessage", Dictionary.gsTranslate(oClientInfo, "Fehler PosID:") + rsInfo.get_Fields("PosID").lValue.ToString());
-                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         Sys.Data.ClientValues.gbSetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), Sys.Data.ClientValues.gsGetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), "") + StringFunctions.vbCrLf() + oParams.get_sProp("ErrMessage", ""));
                         return true;
                     }
@@ -1133,7 +1133,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     if (!mbAddPosition(oClientInfo, oSession, wfEnumInventoryMovementType.wfInventoryMovementTypeRemove, false, rsInfo.get_Fields("ProductID").lValue, sUnitTarget, -1 * cInventoryDifference, BasicFunctions.IIf(DataTypeFunctions.IsDBNull(rsInfo.get_Fields("AverageValue").Value), rsInfo.get_Fields("Price").cValue, rsInfo.get_Fields("AverageValue").cValue), rsInfo.get_Fields("WarehouseID").lValue, rsInfo.get_Fields("PosID").lValue, lUnitType, 2, rsInfo))
                     {
                         oParams.set_Prop("ErrMessage", Dictionary.gsTranslate(oClientInfo, "Fehler PosID:") + rsInfo.get_Fields("PosID").lValue.ToString());
-                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         Sys.Data.ClientValues.gbSetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), Sys.Data.ClientValues.gsGetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), "") + StringFunctions.vbCrLf() + oParams.get_sProp("ErrMessage", ""));
                         return true;
                     }
@@ -1142,7 +1142,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 if (!mbAddChangeNegativePosition(oClientInfo, oSession, rsInfo.get_Fields("ProductID").lValue, rsInfo.get_Fields("WarehouseID").lValue, rsInfo.get_Fields("PosID").lValue, lInventoryID))
                 {
                     oParams.set_Prop("ErrMessage", Dictionary.gsTranslate(oClientInfo, "Fehler PosID:") + rsInfo.get_Fields("PosID").lValue.ToString());
-                    oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                    oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     Sys.Data.ClientValues.gbSetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), Sys.Data.ClientValues.gsGetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), "") + StringFunctions.vbCrLf() + oParams.get_sProp("ErrMessage", ""));
                     return true;
                 }
@@ -1178,7 +1178,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     if (!mbAddPosition(oClientInfo, oSession, wfEnumInventoryMovementType.wfInventoryMovementTypeRemove, true, rsInfo.get_Fields("ProductID").lValue, sUnitTarget, cBalanceSystem, BasicFunctions.IIf(DataTypeFunctions.IsDBNull(rsInfo.get_Fields("AverageValue").Value), rsInfo.get_Fields("Price").cValue, rsInfo.get_Fields("AverageValue").cValue), rsInfo.get_Fields("WarehouseID").lValue, rsInfo.get_Fields("PosID").lValue, lUnitType, 0, rsInfo))
                     {
                         oParams.set_Prop("ErrMessage", Dictionary.gsTranslate(oClientInfo, "Fehler PosID:") + rsInfo.get_Fields("PosID").lValue.ToString());
-                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         Sys.Data.ClientValues.gbSetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), Sys.Data.ClientValues.gsGetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), "") + StringFunctions.vbCrLf() + oParams.get_sProp("ErrMessage", ""));
                         return true;
                     }
@@ -1188,7 +1188,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     if (!mbAddPosition(oClientInfo, oSession, wfEnumInventoryMovementType.wfInventoryMovementTypeAdd, true, rsInfo.get_Fields("ProductID").lValue, sUnitTarget, (-1) * cBalanceSystem, BasicFunctions.IIf(DataTypeFunctions.IsDBNull(rsInfo.get_Fields("AverageValue").Value), rsInfo.get_Fields("Price").cValue, rsInfo.get_Fields("AverageValue").cValue), rsInfo.get_Fields("WarehouseID").lValue, rsInfo.get_Fields("PosID").lValue, lUnitType, 0, rsInfo))
                     {
                         oParams.set_Prop("ErrMessage", Dictionary.gsTranslate(oClientInfo, "Fehler PosID:") + rsInfo.get_Fields("PosID").lValue.ToString());
-                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         Sys.Data.ClientValues.gbSetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), Sys.Data.ClientValues.gsGetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), "") + StringFunctions.vbCrLf() + oParams.get_sProp("ErrMessage", ""));
                         return true;
                     }
@@ -1199,7 +1199,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     if (!mbAddChangeNegativePosition(oClientInfo, oSession, rsInfo.get_Fields("ProductID").lValue, rsInfo.get_Fields("WarehouseID").lValue, rsInfo.get_Fields("PosID").lValue, lInventoryID))
                     {
                         oParams.set_Prop("ErrMessage", Dictionary.gsTranslate(oClientInfo, "Fehler PosID:") + rsInfo.get_Fields("PosID").lValue.ToString());
-                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                        oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         Sys.Data.ClientValues.gbSetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), Sys.Data.ClientValues.gsGetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), "") + StringFunctions.vbCrLf() + oParams.get_sProp("ErrMessage", ""));
                         return true;
                     }
@@ -1214,7 +1214,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
             else
             {
                 oParams.set_Prop("ErrMessage", Dictionary.gsTranslate(oClientInfo, "Fehler bei der Verarbeitung der Bewegungen - Artikelnummer:") + DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + lProductID.ToString()));
-                oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, oParams.get_sProp("ErrMessage", ""), "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 Sys.Data.ClientValues.gbSetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), Sys.Data.ClientValues.gsGetClientValue(oClientInfo, "Err_Inventory_" + lInventoryID.ToString(), "") + StringFunctions.vbCrLf() + oParams.get_sProp("ErrMessage", ""));
                 return true;
             }

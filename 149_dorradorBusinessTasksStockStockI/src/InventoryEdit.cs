@@ -42,10 +42,10 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
 					oXMLNode = oXMLFormValues.selectSingleNode("//txtPosID_R" + lRow);
 					// A row with no PosID but with a ProductID is a new product. It gets a count
 					// position first and is then saved like any existing row.
-					if (Extensions.bIsNullOrEmpty(oXMLNode.text))
+					if (Sys.Data.Extensions.bIsNullOrEmpty(oXMLNode.text))
 					{
 						oXMLNode = oXMLFormValues.selectSingleNode("//txtProductID_R" + lRow);
-						if (Extensions.bIsNotNullOrEmpty(oXMLNode.text))
+						if (Sys.Data.Extensions.bIsNotNullOrEmpty(oXMLNode.text))
 						{
 							oXMLNode = oXMLFormValues.selectSingleNode("//txtProductID_R" + lRow + "Ext");
 							// The product comes from the "Ext" companion field, not from
@@ -71,12 +71,12 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
 					
 					// This lookup runs again because the node may have been filled in just above.
 					oXMLNode = oXMLFormValues.selectSingleNode("//txtPosID_R" + lRow);
-					if (Extensions.bIsNotNullOrEmpty(oXMLNode.text))
+					if (Sys.Data.Extensions.bIsNotNullOrEmpty(oXMLNode.text))
 					{
 						lPosID = DataTypeFunctions.glCInt(oXMLNode.text);
 						
 						oXMLNode = oXMLFormValues.selectSingleNode("//txtBalanceCount_R" + lRow);
-						if (Extensions.bIsNotNullOrEmpty(oXMLNode.text))
+						if (Sys.Data.Extensions.bIsNotNullOrEmpty(oXMLNode.text))
 						{
 							cBalanceCount = DataTypeFunctions.gcCCur(oXMLNode.text);
 							sUpdate = "BalanceCount=" + DataTypeFunctions.Str(cBalanceCount);
@@ -122,7 +122,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
 						oXMLNode = oXMLFormValues.selectSingleNode("//txtVariantInfo_R" + (lRow));
 						// Variant info is an XML string nested inside the form value and is parsed
 						// separately.
-						if (Extensions.bIsNotNullOrEmpty(oXMLNode.text))
+						if (Sys.Data.Extensions.bIsNotNullOrEmpty(oXMLNode.text))
 						{
 							string sVariantInfo = oXMLNode.text;
 							XmlDocument oXMLVariantInfo;
@@ -309,7 +309,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
 					
 				}
 				
-				if (Extensions.bIsNotNullOrEmpty(sValues))
+				if (Sys.Data.Extensions.bIsNotNullOrEmpty(sValues))
 				{
 					// IdentGroups is a semicolon-separated list. Each entry is one serial number
 					// group counted with quantity 1.

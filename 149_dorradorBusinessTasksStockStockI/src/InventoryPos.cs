@@ -1,9 +1,8 @@
 using System;
 using dorrador.BusinessTasks.Stock.StockVariants;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.Extensions;
+using static dorrador.Sys.Data.Extensions;
 using dorrador.Sys.Main;
-using dorrador.Sys.Protocol;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using static dorrador.Sys.Data.DataMethods;
@@ -202,8 +201,8 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
 
 
                 //For products elements have to be read additionally. 
-                mbHasVariants = gbCBool(IIf(oRst.Fields("HasVariants").lValue > 0, -1, 0));
-                mbHasSerials = gbCBool(IIf(oRst.Fields("HasSerialNumbers").lValue > 0, -1, 0));
+                mbHasVariants = gbCBool(IIf(oRst.get_Fields("HasVariants").lValue > 0, -1, 0));
+                mbHasSerials = gbCBool(IIf(oRst.get_Fields("HasSerialNumbers").lValue > 0, -1, 0));
 
                 //Charges
                 mbHasCharges = gbDBExists(oClientInfo, "ProductID", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID", "ProductID=" + lProductID + " AND dt.IsCharge=-1");
@@ -235,7 +234,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 // Resolves the surrogate PosID to the InventoryID/InventoryPosID pair and
                 // delegates, so both load paths fill the same fields.
                 if (!oRst.EOF)
-                    bReturn = gbLoad(oClientInfo, oRst.Fields("InventoryID").lValue, oRst.Fields("InventoryPosID").lValue);
+                    bReturn = gbLoad(oClientInfo, oRst.get_Fields("InventoryID").lValue, oRst.get_Fields("InventoryPosID").lValue);
                 else
                     bReturn = false;
                 oRst.Close();
@@ -266,25 +265,25 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 oRst = grsGetDBRecordset(oClientInfo, "*", "tdInventoryPos", "InventoryID=" + lInventoryID.ToString() + " AND InventoryPosID=" + lInventoryPosID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
                 if (!oRst.EOF)
                 {
-                    mlProductID = oRst.Fields("ProductID").lValue;
-                    mlWarehouseID = oRst.Fields("WarehouseID").lValue;
-                    mlFixVariantID = oRst.Fields("FixVariantID").lValue;
-                    mcBalanceSystem = oRst.Fields("BalanceSystem").cValue;
-                    mcBalanceCount = oRst.Fields("BalanceCount").cValue;
-                    mcAverageValue = oRst.Fields("AverageValue").cValue;
+                    mlProductID = oRst.get_Fields("ProductID").lValue;
+                    mlWarehouseID = oRst.get_Fields("WarehouseID").lValue;
+                    mlFixVariantID = oRst.get_Fields("FixVariantID").lValue;
+                    mcBalanceSystem = oRst.get_Fields("BalanceSystem").cValue;
+                    mcBalanceCount = oRst.get_Fields("BalanceCount").cValue;
+                    mcAverageValue = oRst.get_Fields("AverageValue").cValue;
 
-                    mlInventoryID = oRst.Fields("InventoryID").lValue;
+                    mlInventoryID = oRst.get_Fields("InventoryID").lValue;
                     // Taken from the argument, which the filter guarantees equals the stored
                     // value.
                     mlInventoryPosID = lInventoryPosID;
 
-                    mbFastCounted = oRst.Fields("IsFastCounted").bValue;
-                    msInventoryUnit = oRst.Fields("InventoryUnit").sValue;
-                    msUnit = oRst.Fields("Unit").sValue;
+                    mbFastCounted = oRst.get_Fields("IsFastCounted").bValue;
+                    msInventoryUnit = oRst.get_Fields("InventoryUnit").sValue;
+                    msUnit = oRst.get_Fields("Unit").sValue;
 
-                    mcPriceClose = oRst.Fields("PriceClose").cValue;
-                    mcPriceOpen = oRst.Fields("PriceOpen").cValue;
-                    lPosID = oRst.Fields("PosID").lValue;
+                    mcPriceClose = oRst.get_Fields("PriceClose").cValue;
+                    mcPriceOpen = oRst.get_Fields("PriceOpen").cValue;
+                    lPosID = oRst.get_Fields("PosID").lValue;
 
                     // Uses lPosID, lProductID and the counted quantity set just above, so it must
                     // stay after those assignments.
@@ -308,11 +307,11 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
 
 
                     //For products elements have to be read additionally. 
-                    mbHasVariants = gbCBool(IIf(oRstProd.Fields("HasVariants").lValue > 0, -1, 0));
-                    mbHasSerials = gbCBool(IIf(oRstProd.Fields("HasSerialNumbers").lValue > 0, -1, 0));
+                    mbHasVariants = gbCBool(IIf(oRstProd.get_Fields("HasVariants").lValue > 0, -1, 0));
+                    mbHasSerials = gbCBool(IIf(oRstProd.get_Fields("HasSerialNumbers").lValue > 0, -1, 0));
                     oRstProd.Close();
                     //Charges
-                    mbHasCharges = gbDBExists(oClientInfo, "ProductID", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID", "ProductID=" + oRst.Fields("ProductID").lValue.ToString() + " AND dt.IsCharge=-1");                    
+                    mbHasCharges = gbDBExists(oClientInfo, "ProductID", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID", "ProductID=" + oRst.get_Fields("ProductID").lValue.ToString() + " AND dt.IsCharge=-1");                    
                     bReturn = true;
                 }
                 else
@@ -445,23 +444,23 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 VariantInfo oVariant = new VariantInfo();
 
 
-                oVariant.oMember["ProductID"] = lProductID;
-                oVariant.oMember["ProductNumber"] = gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + lProductID.ToString());
-                oVariant.oMember["Matchcode"] = gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=" + lProductID.ToString());
+                oVariant.oMember.set_Prop("ProductID", lProductID);
+                oVariant.oMember.set_Prop("ProductNumber", gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + lProductID.ToString()));
+                oVariant.oMember.set_Prop("Matchcode", gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=" + lProductID.ToString()));
                 // The line total is passed as the quantity to distribute over the variants.
-                oVariant.oMember["Quantity"] = cBalanceCount;
-                oVariant.oMember["Unit"] = sUnit;
-                oVariant.oMember["UnitDecimals"] = glGetDBValue(oClientInfo, "BaseDecimals", "tdProducts", "ProductID=" + lProductID.ToString());
-                oVariant.oMember["HasVariants"] = bHasVariants;
-                oVariant.oMember["HasSerialNumbers"] = bHasSerials;
+                oVariant.oMember.set_Prop("Quantity", cBalanceCount);
+                oVariant.oMember.set_Prop("Unit", sUnit);
+                oVariant.oMember.set_Prop("UnitDecimals", glGetDBValue(oClientInfo, "BaseDecimals", "tdProducts", "ProductID=" + lProductID.ToString()));
+                oVariant.oMember.set_Prop("HasVariants", bHasVariants);
+                oVariant.oMember.set_Prop("HasSerialNumbers", bHasSerials);
 
-                oVariant.oMember["Warehouse"] = lWarehouseID;
+                oVariant.oMember.set_Prop("Warehouse", lWarehouseID);
                 // Flags in this XML use -1 for true and 0 for false.
-                oVariant.oMember["AddQuantity"] = -1;
-                oVariant.oMember["DisableSerialNumbers"] = 0;
-                oVariant.oMember["ShowAllVariants"] = -1;
-                oVariant.oMember["PosID"] = lPosID;
-                oVariant.oMember["ShowSingle"] = 0;
+                oVariant.oMember.set_Prop("AddQuantity", -1);
+                oVariant.oMember.set_Prop("DisableSerialNumbers", 0);
+                oVariant.oMember.set_Prop("ShowAllVariants", -1);
+                oVariant.oMember.set_Prop("PosID", lPosID);
+                oVariant.oMember.set_Prop("ShowSingle", 0);
 
                 // For an existing line of a product with variant prices, only one configuration is
                 // shown (ShowSingle=-1); new lines always show all.
@@ -469,7 +468,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 {
                     //If the product belongs to a variantpriceset, the last configuration has to be shown, so only one configuration is needed.
                     if (glGetDBValue(oClientInfo, "VariantPrices", "tdProducts", "ProductID=" + lProductID.ToString()) != 0)
-                        oVariant.oMember["ShowSingle"] = -1;
+                        oVariant.oMember.set_Prop("ShowSingle", -1);
                 }
 
                 //read variant information from tables
@@ -481,15 +480,15 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 {
                     oVariantPos = new VariantInfoPos();
 
-                    oVariantPos.cQuantity = oRst.Fields("BalanceCount").cValue;
-                    oVariantPos.lVariantID = oRst.Fields("VariantID").lValue;
+                    oVariantPos.cQuantity = oRst.get_Fields("BalanceCount").cValue;
+                    oVariantPos.lVariantID = oRst.get_Fields("VariantID").lValue;
                     oVariantPos.sVariantDesc = gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" + oVariantPos.lVariantID.ToString());
 
                     //read serialnumbers
-                    oRstSerial = grsGetDBRecordset(oClientInfo, "*", "tdInventoryPosSerialNumbers", "PosID=" + lPosID.ToString() + " AND PosVariantID=" + oRst.Fields("PosVariantID").lValue.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
+                    oRstSerial = grsGetDBRecordset(oClientInfo, "*", "tdInventoryPosSerialNumbers", "PosID=" + lPosID.ToString() + " AND PosVariantID=" + oRst.get_Fields("PosVariantID").lValue.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
                     while (!oRstSerial.EOF)
                     {
-                        oVariantPos.IdentGroups.Add(oRstSerial.Fields("Identgroup").sValue, "");
+                        oVariantPos.IdentGroups.Add(oRstSerial.get_Fields("Identgroup").sValue, "");
                         oRstSerial.MoveNext();
                     }
                     oRstSerial.Close();

@@ -26,7 +26,8 @@ Partial Public Class StockVariant
                                             ByVal lProductID As Integer, _
                                             ByVal sLanguage As String, _
                                             ByVal bForceNew As Boolean, _
-                                            ByVal bSingleTranslate As Boolean) As String
+                                            ByVal bSingleTranslate As Boolean,
+                                            Optional ByVal sChargeText As String = "") As String
 
         Dim sRetVal As String = ""
 
@@ -91,7 +92,7 @@ Partial Public Class StockVariant
                     ' IsCharge -1 marks a batch dimension. Its value ID is a ChargeID, and the
                     ' batch number is shown without translation.
                     If oVariantRS.Fields("IsCharge").lValue = -1 Then
-                        sValue = gsGetDBValue(oClientInfo, "ChargeNumber", "tdCharges", "ChargeID=" & oVariantRS.Fields("DimensionValueID").lValue)
+                        sValue = sChargeText & gsGetDBValue(oClientInfo, "ChargeNumber", "tdCharges", "ChargeID=" & oVariantRS.Fields("DimensionValueID").lValue)
                     Else
                         sValue = gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "ValueID=" & oVariantRS.Fields("DimensionValueID").lValue)
                         If bSingleTranslate Then sValue = gsTranslateUserLanguage(oClientInfo, sValue, sLanguage)

@@ -40,5 +40,50 @@ namespace dorrador.BusinessTasks.Base.General
                 sIDs += (sIDs == "" ? "" : ";") + rs[0].sValue;
             return sIDs != "";
         }
+
+        /// <summary>
+        /// The fields that an address is matched on (tsDoubleCheckFields of the entity of
+        /// tdAddresses), as one set: field name and its place in the set.
+        /// </summary>
+        public static System.Collections.Generic.List<System.Collections.Generic.Dictionary<string, int>> goGetMainAddressFields(ClientInfo oClientInfo)
+        {
+            var oFields = new System.Collections.Generic.Dictionary<string, int>();
+            int lEntityID = DataMethods.glGetDBValue(oClientInfo, "EntityID", "tsEntities", "DBTableName='tdAddresses'", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem);
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "FieldName", "tsDoubleCheckFields", "EntityID=@EntityID",
+                new QueryParams("EntityID", lEntityID), "", "FieldName");
+            for (; !rs.EOF; rs.MoveNext()) oFields[rs["FieldName"].sValue] = oFields.Count;
+            return new System.Collections.Generic.List<System.Collections.Generic.Dictionary<string, int>> { oFields };
+        }
+
+        /// <summary>Setting DoubleCheckEmptyFields: empty values are compared too (as empty).</summary>
+        public static bool gbDoubleCheckEmtpyFields(ClientInfo oClientInfo)
+        {
+            return Settings.gsGetSetting(oClientInfo, "DoubleCheckEmptyFields", "0") != "0";
+        }
+
+        /// <summary>
+        /// The first address whose fields of a set equal the same-named columns of rs; an empty
+        /// value leaves its field out unless bEmptyFields. 0 when none matches.
+        /// </summary>
+        public static int glCheckAddressExists(ClientInfo oClientInfo, System.Collections.Generic.List<System.Collections.Generic.Dictionary<string, int>> oFieldSets, Recordset rs, bool bEmptyFields)
+        {
+            if (oFieldSets == null) return 0;
+            foreach (var oFields in oFieldSets)
+            {
+                QueryParams oParams = new QueryParams();
+                string sWhere = "";
+                foreach (string sField in oFields.Keys)
+                {
+                    string sValue = rs.get_Fields(sField).sValue;
+                    if (sValue == "" && !bEmptyFields) continue;
+                    sWhere += (sWhere == "" ? "" : " AND ") + (sValue == "" ? "ISNULL(" + sField + ",'')" : sField) + "=@p" + oFields[sField];
+                    oParams.AddParam("p" + oFields[sField], sValue);
+                }
+                if (sWhere == "") continue;
+                int lAddressID = DataMethods.glGetDBValuePQ(oClientInfo, "AddressID", "tdAddresses", sWhere, oParams, 0);
+                if (lAddressID != 0) return lAddressID;
+            }
+            return 0;
+        }
     }
 }

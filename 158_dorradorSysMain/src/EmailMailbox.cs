@@ -213,6 +213,8 @@ namespace dorrador.Sys.Email
         public string sToAliasWithEMail => msList(colTo, true);
         public string sPriority => lPriority.ToString();
         public string sFolderTypeName { get; private set; } = "";
+        /// <summary>The mail came encrypted (S/MIME): its content type says so.</summary>
+        public bool bIsEncrypted => sContentType.Contains("pkcs7-mime") || sContentType.StartsWith("multipart/encrypted");
 
         private static string msList(Collection col, bool bWithAlias)
         {
@@ -580,11 +582,25 @@ namespace dorrador.Sys.Email
     {
         public static Recordset frsGetSubFolders(ClientInfo oClientInfo, int lFolderID) => FolderFunctions.grsGetSubFolders(oClientInfo, lFolderID);
         public static bool gbUpdateMailFolderProperties(ClientInfo oClientInfo, int lFolderID, string sProperty, string sValue) => FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, lFolderID, sProperty, sValue);
+        public static DynamicObject goLoadFolderProperties(ClientInfo oClientInfo, int lFolderID) => FolderFunctions.goLoadFolderProperties(oClientInfo, lFolderID);
+        public static int glGetMainFolder(ClientInfo oClientInfo, int lFolderID) => FolderFunctions.glGetMainFolder(oClientInfo, lFolderID);
     }
 
     /// <summary>Mail folder permissions.</summary>
     public class DBFunctions
     {
+        public static string gsGetMailFolderOwner(ClientInfo oClientInfo, int lFolderID) => FolderFunctions.gsGetFolderOwner(oClientInfo, lFolderID);
+
+        /// <summary>The mail's ID on its server (MessageProviderID).</summary>
+        public static string gsGetMailMessageProviderID(ClientInfo oClientInfo, int lMailID) =>
+            DataMethods.gsGetDBValuePQ(oClientInfo, "MessageProviderID", "tdMailInfos", "MailID=@ID", new QueryParams("ID", lMailID));
+
+        public static bool gbMoveToTrash(ClientInfo oClientInfo, int lMailID, int lDeletedFolderID, string sAccount) =>
+            new EMail { lMailID = lMailID }.gbMoveMail(oClientInfo, lDeletedFolderID);
+
+        public static bool gbDeleteMailComplete(ClientInfo oClientInfo, int lMailID, string sAccount) =>
+            new EMail { lMailID = lMailID }.gbDeleteComplete(oClientInfo, true, sAccount, false);
+
         /// <summary>The folder's permission groups (tsSecItemApprovals of entity 9800), ";" separated.</summary>
         public static bool gsGetFolderPermission(ClientInfo oClientInfo, DynamicObject oFolderInfo, ref string sPermission) =>
             gsGetFolderPermission(oClientInfo, oFolderInfo.get_lProp("FolderID", 0), ref sPermission);
@@ -640,6 +656,10 @@ namespace dorrador.Sys.Email
     /// <summary>The base of the password handlers that mail folders name.</summary>
     public class PasswordHandler
     {
+        /// <summary>A password kept in a table field (as this database keeps it).</summary>
+        public static string gsGetDecryptedPasswordEncryptDBEntry(ClientInfo oClientInfo, string sTable, string sField, string sClause) =>
+            DataMethods.gsGetDBValue(oClientInfo, sField, sTable, sClause);
+
         /// <summary>The mail folder's password (folder property Password, as this database keeps it).</summary>
         public static string gsGetDecryptedPasswordEncryptTable(ClientInfo oClientInfo, int lFolderID, bool bMailFolder) =>
             FolderFunctions.gsGetMailFolderProperty(oClientInfo, lFolderID, "Password");

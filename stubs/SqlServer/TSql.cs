@@ -2,7 +2,7 @@
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
 // strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, @@IDENTITY, N'...', DELETE t, INSERT t, db..name,
-// UPDATE t ... FROM t a, name = (subquery) in a select list).
+// UPDATE t ... FROM t a, name = (subquery) in a select list, COLLATE, INSERT t(t.a), SET t.a).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
 // becomes "name" to match.
 using System;
@@ -78,6 +78,30 @@ namespace SqlServer
                     if (w < 0) nodes.AddRange(new[] { new N { K = 'w', S = "WHERE" } }.Concat(tie));
                     else nodes = nodes.Take(w + 1).Concat(new[] { new N { K = 'g', Kids = nodes.Skip(w + 1).ToList() }, new N { K = 'w', S = "AND" } }).Concat(tie).ToList();
                 }
+                // UPDATE t SET ... FROM t INNER JOIN x ON c [WHERE w]: the rows of t itself, so
+                // FROM x WHERE (c) [AND (w)].
+                else if (Is(a, "INNER") && f + 5 < nodes.Count && Is(nodes[f + 3], "JOIN") && Is(nodes[f + 5], "ON"))
+                {
+                    int w = nodes.FindIndex(n => Is(n, "WHERE"));
+                    var on = new N { K = 'g', Kids = nodes.Skip(f + 6).Take((w < 0 ? nodes.Count : w) - f - 6).ToList() };
+                    var rest = nodes.Take(f + 1).Concat(new[] { nodes[f + 4], new N { K = 'w', S = "WHERE" }, on }).ToList();
+                    if (w >= 0) rest.AddRange(new[] { new N { K = 'w', S = "AND" }, new N { K = 'g', Kids = nodes.Skip(w + 1).ToList() } });
+                    nodes = rest;
+                }
+            }
+            // UPDATE t SET t.a = 1: PostgreSQL takes no table name before a SET column.
+            if (nodes.Count > 2 && Is(nodes[0], "UPDATE"))
+                for (int j = 2; j + 3 < nodes.Count && !Is(nodes[j], "FROM") && !Is(nodes[j], "WHERE"); j++)
+                    if ((Is(nodes[j - 1], "SET") || nodes[j - 1].S == ",") && Is(nodes[j], nodes[1].S) && nodes[j + 1].S == "." && nodes[j + 3].S == "=") nodes.RemoveRange(j, 2);
+            // DELETE [FROM] t FROM t a JOIN ... [WHERE w]: the rows of a, so
+            // DELETE FROM t WHERE ctid IN (SELECT a.ctid FROM t a JOIN ... [WHERE w]).
+            int d = nodes.Count > 1 && Is(nodes[0], "DELETE") ? (Is(nodes[1], "FROM") ? 2 : 1) : -1;
+            if (d > 0 && d + 3 < nodes.Count && Is(nodes[d + 1], "FROM") && Is(nodes[d + 2], nodes[d].S))
+            {
+                N a = nodes[d + 3].K == 'w' && !new[] { "WHERE", "INNER", "LEFT", "RIGHT", "JOIN", "CROSS", "FULL" }.Any(k => Is(nodes[d + 3], k)) ? nodes[d + 3] : nodes[d];
+                var sel = new List<N> { new N { K = 'w', S = "SELECT" }, new N { K = 'w', S = a.S + ".ctid" } }.Concat(nodes.Skip(d + 1)).ToList();
+                nodes = new List<N> { new N { K = 'w', S = "DELETE" }, new N { K = 'w', S = "FROM" }, nodes[d], new N { K = 'w', S = "WHERE" },
+                    new N { K = 'w', S = "ctid" }, new N { K = 'w', S = "IN" }, new N { K = 'g', Kids = sel } };
             }
             Collect(nodes, names);
             return R(nodes);
@@ -131,6 +155,9 @@ namespace SqlServer
             return list;
         }
 
+        static List<N> Unqualify(List<N> k) =>
+            k.Where((n, j) => !((n.K == 'w' || n.K == 'q') && j + 1 < k.Count && k[j + 1].S == ".") && !(n.S == "." && j > 0 && (k[j - 1].K == 'w' || k[j - 1].K == 'q'))).ToList();
+
         static bool At(string s, int p, char c) => p < s.Length && s[p] == c;
 
         static List<N> Subst(List<N> L, Dictionary<string, N> vars) =>
@@ -160,6 +187,8 @@ namespace SqlServer
                 if (bSelectList && n.K == 'w' && nx?.S == "=" && i + 2 < L.Count && L[i + 2].K == 'g' && (L[i - 1].S == "," || Is(L[i - 1], "SELECT")))
                 { Add(sb, "(" + R(L[i + 2].Kids) + ") AS " + n.S); i += 2; continue; }      // name = (subquery) in a select list
                 if (IsHints(n)) continue;                                                    // t (NOLOCK)
+                if (Is(n, "COLLATE") && nx?.K == 'w')                                        // a case-sensitive collation -> "C"
+                { if (nx.S.IndexOf("_CS", StringComparison.OrdinalIgnoreCase) >= 0) Add(sb, "COLLATE \"C\""); i++; continue; }
                 if ((Is(n, "WITH") && IsHints(nx)) || (Is(n, "OPTION") && nx?.K == 'g') || (Is(n, "dbo") && nx?.S == ".")) { i++; continue; }
                 if (n.S == "." && nx?.S == ".") continue;                                     // db..name -> db.name (a schema here)
                 if (Is(n, "INSERT") && !Is(nx, "INTO")) { Add(sb, n.S + " INTO"); continue; }   // INSERT t(...) -> INSERT INTO t(...)
@@ -177,6 +206,8 @@ namespace SqlServer
                     continue;
                 }
                 if (n.S == ";" && limit != null) { Add(sb, "LIMIT " + limit); limit = null; }
+                if ((n.K == 'w' || n.K == 'q') && nx?.K == 'g' && i > 0 && (Is(L[i - 1], "INTO") || Is(L[i - 1], "INSERT")))   // INSERT t(t.a, t.b) -> t(a, b)
+                { Add(sb, (n.K == 'q' ? "\"" + n.S.ToLowerInvariant() + "\"" : n.S) + "(" + R(Unqualify(nx.Kids)) + ")"); i++; continue; }
                 if (n.K == 'w' && nx?.K == 'g' && !IsHints(nx)) { Add(sb, Call(n.S, nx.Kids)); i++; continue; }
                 switch (n.K)
                 {

@@ -45,7 +45,7 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
         var oClientInfo = goSession();
         DataMethods2.glDBDelete(oClientInfo, "tsTempWPCache", "ElementID=20");
         string sPage = moApp.sRequest("Portal.aspx?ClientID=" + ClientID + "&PortalID=1&PageID=2&ProductID=9471");
-        Assert.True(sPage.Contains("<title>Produkt</title>"), sPage);
+        Assert.Contains("<title>Produkt</title>", sPage);
         Assert.Contains("<span id=\"Price\" >", sPage);
         Assert.Matches("Price_Price[^>]*>10[,.]00<", sPage);
         Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tsTempWPCache", "ElementID=20"));
@@ -102,5 +102,82 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
         // An element of another page runs no command from this page's form.
         Assert.False(goPage(oClientInfo, 1, "ProductID=9471&EMailAddress=kunde@example.com").bExecuteCommand(22));
         Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdWPProductNotifications", "ElementID=22"));
+    }
+
+    [Fact]
+    public void TabMenuListsTheSubpagesTheVisitorMaySee()
+    {
+        string sPage = moApp.sRequest("Portal.aspx?ClientID=" + ClientID + "&PortalID=1&PageID=3");
+        Assert.Contains("<div id=\"AccountMenu\">", sPage);
+        Assert.Contains(" id=\"AccountMenu_A5\" href=\"/Portal.aspx?ClientID=" + ClientID + "&PortalID=1&PageID=5\">Adressen</a>", sPage);
+        // Page 4 is open to the permission group Partner only, page 6 is not in the menu.
+        Assert.DoesNotContain("AccountMenu_A4", sPage);
+        Assert.DoesNotContain("AccountMenu_A6", sPage);
+        Assert.Contains("$(\"#AccountMenu\").tabs();", sPage);
+    }
+
+    [Fact]
+    public void ReorderPutsTheOrdersGoodsIntoTheCartAndTheCartShowsItsTax()
+    {
+        var oClientInfo = goSession();
+        var oPortal = new PortalInfo(oClientInfo, 1, null);
+        // The schema's sales tax row (product and customer taxation 1: group 1, 19 %), which the
+        // tax matrix tests of 015 rebuild away.
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTaxMatrix (TaxProduct,TaxBusinessPartner,SalesTax,TaxGroup,TaxGroupThreshold) " +
+            "SELECT 1,1,-1,1,1 WHERE NOT EXISTS (SELECT 1 FROM tdTaxMatrix WHERE TaxProduct=1 AND TaxBusinessPartner=1 AND SalesTax=-1)");
+        dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, 0);
+        Assert.True(goPage(oClientInfo, 7, "OrderID=9601").bExecuteCommand(71));
+        int lCartID = dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.glGetCurrentShoppingCart(oPortal);
+        try
+        {
+            Assert.NotEqual(0, lCartID);
+            Assert.Equal(9470, DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID));
+            // The coupon position of the order is not ordered again.
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdWPShoppingCartPos", "ShoppingCartID=" + lCartID));
+            Assert.Equal(30m, DataMethods.gcGetDBValue(oClientInfo, "PriceS", "tdWPShoppingCartPos", "ShoppingCartID=" + lCartID + " AND ProductID=9471 AND Quantity=3"));
+            string sPage = moApp.sRequest("Portal.aspx?ClientID=" + ClientID + "&PortalID=1&PageID=7");
+            Assert.Matches("<label id=\"TaxSum\" >3 Stk\\.: 5[,.]70 MwSt\\. \\(19 %\\) auf 30[,.]00</label>", sPage);
+            // Without an order to reorder nothing is added.
+            Assert.False(goPage(oClientInfo, 7, "").bExecuteCommand(71));
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdWPShoppingCartPos", "ShoppingCartID=" + lCartID));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCartPos", "ShoppingCartID=" + lCartID);
+            DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCarts", "ShoppingCartID=" + lCartID);
+        }
+    }
+
+    static string msClause(ClientInfo oClientInfo, string sQuery, string sDataSource)
+    {
+        var oDataSource = new DynamicObject();
+        oDataSource.set_Prop("PortalInfo", new PortalInfo(oClientInfo, 1, new HttpRequest("", "http://127.0.0.1/Portal.aspx", sQuery)));
+        Assert.True(dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "WebPortal", "DataSourceClause", sDataSource, oDataSource));
+        return oDataSource.get_sProp("Clause", "");
+    }
+
+    [Fact]
+    public void ShopDataSourceHandlerNarrowsListsToTheCurrentCartAndTheSearch()
+    {
+        var oClientInfo = goSession();
+        var oPortal = new PortalInfo(oClientInfo, 1, null);
+        dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, 0);
+        Assert.Equal("1=2", msClause(oClientInfo, "", "WebshopCartCurr"));
+        int lCartID = dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.glCreateShoppingCart(oPortal);
+        try
+        {
+            dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, lCartID);
+            Assert.Equal("tdWPShoppingCartPos.ShoppingCartID=" + lCartID, msClause(oClientInfo, "", "WebshopCartCurr"));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCarts", "ShoppingCartID=" + lCartID);
+        }
+        // A shop product list takes the visitor's search text; a quote in it stays inside the string.
+        string sClause = msClause(oClientInfo, "SearchText=P-94'", "ShopProductClause");
+        Assert.Equal("tdProducts.InActive=0 AND tdWebshopProducts.HideProduct=0 AND (tdProducts.ProductNumber LIKE '%P-94''%' OR tdProducts.Name1 LIKE '%P-94''%')", sClause);
+        Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdProducts INNER JOIN tdWebshopProducts ON tdWebshopProducts.ProductID=tdProducts.ProductID", sClause));
+        Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdProducts INNER JOIN tdWebshopProducts ON tdWebshopProducts.ProductID=tdProducts.ProductID",
+            msClause(oClientInfo, "SearchText=P-9471", "ShopProductClause")));
     }
 }

@@ -16,18 +16,6 @@ Public Class AspToolsTests
     Private Const sAdmin As String = "wf00000000-0000-0000-0000-000000000001"
     Private Const sEmployee As String = "wf00000000-0000-0000-0000-000000000009"
 
-    Private Shared Function goSession(sClientID As String) As ClientInfo
-        Using cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise")
-            cnn.Open()
-            Dim cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn)
-            Dim oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40)
-            oParam.Value = sClientID
-            cmd.Parameters.Add(oParam)
-            cmd.ExecuteNonQuery()
-        End Using
-        Return ClientLogin.goGetClientInfo(sClientID, "")
-    End Function
-
     ' The users as a list page shows them: name and initials, filterable, on pages of the data page.
     Private Shared Function goUserList(oClientInfo As ClientInfo) As AspListView
         Dim oListView As New AspListView(oClientInfo, "lvUsers")

@@ -11,18 +11,6 @@ Public Class BaseAccountingTests
 
     Private Const sClientID As String = "wf00000000-0000-0000-0000-000000000001"
 
-    Private Shared Function goSession() As ClientInfo
-        Using cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise")
-            cnn.Open()
-            Dim cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn)
-            Dim oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40)
-            oParam.Value = sClientID
-            cmd.Parameters.Add(oParam)
-            cmd.ExecuteNonQuery()
-        End Using
-        Return ClientLogin.goGetClientInfo(sClientID, "")
-    End Function
-
     ' The rows of a table as "a,b;a,b", in the given order.
     Private Shared Function gsRows(oClientInfo As ClientInfo, sFields As String, sTable As String, sClause As String, oParams As QueryParams, sOrder As String) As String
         Dim rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, sFields, sTable, sClause, oParams, "", sOrder)
@@ -40,7 +28,7 @@ Public Class BaseAccountingTests
 
     <Fact>
     Public Sub CurrencyRatesAreInsertedThenUpdated()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim oParams As New QueryParams("CurrUnit", "TST")
         DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdCurrencyRates WHERE CurrUnit=@CurrUnit", oParams)
 
@@ -53,7 +41,7 @@ Public Class BaseAccountingTests
 
     <Fact>
     Public Sub SwitchTurnsTheYearToReciprocalsAndNewRowsFollowItsDirection()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim oParams As New QueryParams("CurrUnit", "SWT")
         DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdCurrencyRates WHERE CurrUnit=@CurrUnit", oParams)
 
@@ -68,7 +56,7 @@ Public Class BaseAccountingTests
 
     <Fact>
     Public Sub CurrencyRatesRefuseAnEmptyCurrencyOrUnparsableXml()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Assert.False(CurrRatesT.gbUpdateCurrencyRates(oClientInfo, "", "<Rates><P2024001>1</P2024001></Rates>"))
         Assert.False(CurrRatesT.gbUpdateCurrencyRates(oClientInfo, "BAD", "<Rates><P2024001>"))
         Assert.False(DataMethods.gbDBExistsPQ(oClientInfo, "CurrUnit", "tdCurrencyRates", "CurrUnit=@CurrUnit", New QueryParams("CurrUnit", "BAD")))
@@ -78,7 +66,7 @@ Public Class BaseAccountingTests
 
     <Fact>
     Public Sub TaxMatrixIsRebuiltForOneSide()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim oParams As New QueryParams()
         Assert.True(TaxMatrixT.gbUpdateTaxMatrix(oClientInfo, False, "<Dlg><cboTax1_9_9>7</cboTax1_9_9></Dlg>"))
         Assert.True(TaxMatrixT.gbUpdateTaxMatrix(oClientInfo, True, "<Dlg><cboTax1_1_2>3</cboTax1_1_2><cboTax2_1_2>4</cboTax2_1_2><cboTax1_1_3>5</cboTax1_1_3><cboTax1_2_2>0</cboTax1_2_2></Dlg>"))
@@ -97,7 +85,7 @@ Public Class BaseAccountingTests
 
     <Fact>
     Public Sub ProductTaxCodesAreReplacedPerCountry()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim oParams As New QueryParams("ProductID", 7)
         Assert.True(TaxProductsT.gbUpdateTaxProducts(oClientInfo, 7, "<Dlg><cboTax_FR>2</cboTax_FR></Dlg>"))
         Assert.True(TaxProductsT.gbUpdateTaxProducts(oClientInfo, 7, "<Dlg><cboTax_DE>1</cboTax_DE><cboTax_AT>0</cboTax_AT><txtOther>3</txtOther></Dlg>"))
@@ -108,7 +96,7 @@ Public Class BaseAccountingTests
 
     <Fact>
     Public Sub ThresholdsKeepOnlyTheCheckedCountriesOfTheYear()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim oParams As New QueryParams("TaxYear", 2024)
         Assert.True(TaxThresholdsT.gbUpdateThresholds(oClientInfo, 2024, "<Dlg><chkThreshold_IT>-1</chkThreshold_IT></Dlg>"))
         Assert.True(TaxThresholdsT.gbUpdateThresholds(oClientInfo, 2024, "<Dlg><chkThreshold_FR>-1</chkThreshold_FR><chkThreshold_NL>0</chkThreshold_NL></Dlg>"))
@@ -125,7 +113,7 @@ Public Class BaseAccountingTests
 
     <Fact>
     Public Sub TransferSettingsAreSavedAndReadPerDivision()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim oApps As New QueryParams()
         DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdTransferAccountingSettings", oApps)
         DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdGeneralProperties WHERE PropertyName LIKE 'ERP%'", oApps)
@@ -141,7 +129,7 @@ Public Class BaseAccountingTests
 
     <Fact>
     Public Sub NetAccountingAppAlsoGetsTheSettingsAsDivisionProperties()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim oApps As New QueryParams("AppID", 3)
         oApps.AddParamString("Component", "Net")
         DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdTransferAccountingApps WHERE AppID=@AppID", oApps)

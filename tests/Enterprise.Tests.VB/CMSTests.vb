@@ -11,20 +11,8 @@ Public Class CMSTests
 
     Private Const sClientID As String = "wf00000000-0000-0000-0000-000000000001"
 
-    Friend Shared Function goSession() As ClientInfo
-        Using cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise")
-            cnn.Open()
-            Dim cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn)
-            Dim oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40)
-            oParam.Value = sClientID
-            cmd.Parameters.Add(oParam)
-            cmd.ExecuteNonQuery()
-        End Using
-        Return ClientLogin.goGetClientInfo(sClientID, "")
-    End Function
-
     Friend Shared Function goCMSInfo(Optional ByVal sLanguage As String = "DE") As ASPCMSInfo
-        Return New ASPCMSInfo With {.oClientInfo = goSession(), .sLanguage = sLanguage, .sLanguageInternal = "DE"}
+        Return New ASPCMSInfo With {.oClientInfo = goSession(sClientID), .sLanguage = sLanguage, .sLanguageInternal = "DE"}
     End Function
 
     <Fact>
@@ -105,9 +93,9 @@ Public Class CMSTests
 
     <Fact>
     Public Sub DynamicFormAddInSavesTheSubmittedFormIntoItsTable()
-        DataMethods2.glDBExecute(goSession(), "DELETE FROM tdCMSContactRequests")
+        DataMethods2.glDBExecute(goSession(sClientID), "DELETE FROM tdCMSContactRequests")
         goPostDynamicForm("Anna Muster")
-        Dim rs = DataMethods.grsGetDBRecordset(goSession(), "Name,EMail,Message", "tdCMSContactRequests")
+        Dim rs = DataMethods.grsGetDBRecordset(goSession(sClientID), "Name,EMail,Message", "tdCMSContactRequests")
         Assert.False(rs.EOF)
         Assert.Equal("Anna Muster", rs("Name").sValue)
         Assert.Equal("Bitte anrufen", rs("Message").sValue)
@@ -115,16 +103,16 @@ Public Class CMSTests
 
     <Fact>
     Public Sub DynamicFormWithoutAMandatoryFieldSavesNothingAndNamesTheField()
-        DataMethods2.glDBExecute(goSession(), "DELETE FROM tdCMSContactRequests WHERE Name IS NULL OR Name=''")
-        Dim lBefore = DataMethods.glGetDBCount(goSession(), "tdCMSContactRequests")
+        DataMethods2.glDBExecute(goSession(sClientID), "DELETE FROM tdCMSContactRequests WHERE Name IS NULL OR Name=''")
+        Dim lBefore = DataMethods.glGetDBCount(goSession(sClientID), "tdCMSContactRequests")
         Dim oInfo = goPostDynamicForm("")
         Assert.Equal("Name", oInfo.oCMSInfos.sProp("DynForm_ErrorText", ""))
-        Assert.Equal(lBefore, DataMethods.glGetDBCount(goSession(), "tdCMSContactRequests"))
+        Assert.Equal(lBefore, DataMethods.glGetDBCount(goSession(sClientID), "tdCMSContactRequests"))
     End Sub
 
     <Fact>
     Public Sub SiteTypeBecomesADesignerMemberTypeAndItsDeleteEventRemovesIt()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Assert.True(dorrador.FrontendApp.CMS.ASPCMSTools.CMSSiteType.bAdd(oClientInfo, 4))
         Assert.Equal("Suche", DataMethods.gsGetDBValue(oClientInfo, "MemberTypeDesc", "tdPrintFormsMemberTypes", "MemberTypeID=1004 AND DesignType=1"))
         ' The actions of every class (0) and of the search class (29).

@@ -12,22 +12,10 @@ Public Class DataViewTests
 
     Private Const sClientID As String = "wf00000000-0000-0000-0000-000000000001"
 
-    Private Shared Function goSession() As ClientInfo
-        Using cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise")
-            cnn.Open()
-            Dim cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn)
-            Dim oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40)
-            oParam.Value = sClientID
-            cmd.Parameters.Add(oParam)
-            cmd.ExecuteNonQuery()
-        End Using
-        Return ClientLogin.goGetClientInfo(sClientID, "")
-    End Function
-
     ' The view definitions, products DV-1 to DV-3 in groups DVG1/DVG2, and user data view 9301:
     ' both views inner joined, ProductNumber containing "DV-" and group tree "01", newest first.
     Private Shared Function goPrepare() As ClientInfo
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         For Each sTable In {"tsDataViewTables", "tsDataViewReferences", "tsDataViewFields"}
             DataMethods2.glDBDelete(oClientInfo, sTable, "DataViewName LIKE 'DVTest%'")
         Next

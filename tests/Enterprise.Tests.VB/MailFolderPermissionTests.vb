@@ -10,18 +10,6 @@ Public Class MailFolderPermissionTests
 
     Private Const sClientID As String = "wf00000000-0000-0000-0000-000000000009"
 
-    Private Shared Function goSession() As ClientInfo
-        Using cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise")
-            cnn.Open()
-            Dim cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn)
-            Dim oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40)
-            oParam.Value = sClientID
-            cmd.Parameters.Add(oParam)
-            cmd.ExecuteNonQuery()
-        End Using
-        Return ClientLogin.goGetClientInfo(sClientID, "")
-    End Function
-
     Private Shared Sub mFolder(oClientInfo As ClientInfo, lFolderID As Integer, sOwner As String)
         DataMethods2.glDBDelete(oClientInfo, "tdMailFolders", "MailFolderID=" & lFolderID)
         DataMethods2.glDBDelete(oClientInfo, "tsSecItemApprovals", "EntityID=9800 AND ItemID=" & lFolderID)
@@ -30,7 +18,7 @@ Public Class MailFolderPermissionTests
 
     <Fact>
     Public Sub MailOfAnotherUsersFolderNeedsAnApproval()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         mFolder(oClientInfo, 9801, "ADM")
         DataMethods2.glDBDelete(oClientInfo, "tdMailInfos", "MailID=98011")
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailInfos(MailID,FolderID) VALUES (98011,9801)")
@@ -42,7 +30,7 @@ Public Class MailFolderPermissionTests
 
     <Fact>
     Public Sub FolderWithoutOwnerMayBeReadButNotDeleted()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         mFolder(oClientInfo, 9802, "")
 
         Assert.Equal("OK", MailFolderPermission.gsCheckFolderPermission(oClientInfo, 9802, 0))

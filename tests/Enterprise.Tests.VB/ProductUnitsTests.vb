@@ -11,18 +11,6 @@ Public Class ProductUnitsTests
 
     Private Const sClientID As String = "wf00000000-0000-0000-0000-000000000001"
 
-    Private Shared Function goSession() As ClientInfo
-        Using cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise")
-            cnn.Open()
-            Dim cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn)
-            Dim oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40)
-            oParam.Value = sClientID
-            cmd.Parameters.Add(oParam)
-            cmd.ExecuteNonQuery()
-        End Using
-        Return ClientLogin.goGetClientInfo(sClientID, "")
-    End Function
-
     ' The product form posts OLD and NEW DlgParams with the rows R0 to R9 of the unit grid.
     Private Shared Function goGrid(sOld As String, sNew As String) As dorrador.Sys.Xml.XmlDocument
         Dim oXML As New dorrador.Sys.Xml.XmlDocument()
@@ -41,7 +29,7 @@ Public Class ProductUnitsTests
 
     <Fact>
     Public Sub UnitGridSaveUpdatesInsertsAndDeletesUnits()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim oParams As New QueryParams("ProductID", 9211)
         DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdProductUnits WHERE ProductID=@ProductID AND Unit IN ('Sack','Kiste')", oParams)
 
@@ -56,7 +44,7 @@ Public Class ProductUnitsTests
 
     <Fact>
     Public Sub UnitOfABillOfMaterialIsNotDeleted()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Assert.False(UpdateUnits.gbUpdate(oClientInfo, 9212, goGrid(gsRows("Karton;10;0", "Palette;500;0"), gsRows("Karton;10;0"))))
         Assert.True(DataMethods.gbDBExists(oClientInfo, "Unit", "tdProductUnits", "ProductID=9212 AND Unit='Palette'", PublicEnums.wfEnumDataSources.wfDataSourceData))
         Assert.Contains("Palette", oClientInfo.oErrors.sErrText())
@@ -64,14 +52,14 @@ Public Class ProductUnitsTests
 
     <Fact>
     Public Sub NewUnitWithoutConversionFactorIsRefused()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Assert.False(UpdateUnits.gbUpdate(oClientInfo, 9212, goGrid(gsRows("Karton;10;0", "Palette;500;0"), gsRows("Karton;10;0", "Palette;500;0", "Dose;0;0"))))
         Assert.False(DataMethods.gbDBExists(oClientInfo, "Unit", "tdProductUnits", "ProductID=9212 AND Unit='Dose'", PublicEnums.wfEnumDataSources.wfDataSourceData))
     End Sub
 
     <Fact>
     Public Sub QuantitiesConvertBetweenUnitsOverTheBaseUnit()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim cResult As Decimal
         Dim cFactor As Decimal
         Dim bMultiply As Boolean
@@ -89,7 +77,7 @@ Public Class ProductUnitsTests
 
     <Fact>
     Public Sub WeightsConvertToKgByTheirUnitRow()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Assert.Equal(0.5D, WeightUnits.gcConvertToKg(oClientInfo, 500D, "G"))
         Assert.Equal(200D, WeightUnits.gcConvertToKg(oClientInfo, 4D, "zt"))
         Assert.Equal(4D, WeightUnits.gcConvertKgToUnit(oClientInfo, 200D, "zt"))

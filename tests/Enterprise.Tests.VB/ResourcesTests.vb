@@ -10,21 +10,9 @@ Public Class ResourcesTests
 
     Private Const sClientID As String = "wf00000000-0000-0000-0000-000000000001"
 
-    Private Shared Function goSession() As ClientInfo
-        Using cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise")
-            cnn.Open()
-            Dim cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn)
-            Dim oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40)
-            oParam.Value = sClientID
-            cmd.Parameters.Add(oParam)
-            cmd.ExecuteNonQuery()
-        End Using
-        Return ClientLogin.goGetClientInfo(sClientID, "")
-    End Function
-
     <Fact>
     Public Sub PlanningBooksAllocationsAndRefusesOverlaps()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim dtDay As New Date(2031, 3, 4)
         Dim lPlanningID = ToolFunctions.glCreatePlanning(oClientInfo, "Montage", 0, -1, dtDay.AddHours(8), dtDay.AddHours(16))
         Assert.True(lPlanningID > 0)
@@ -42,14 +30,14 @@ Public Class ResourcesTests
 
     <Fact>
     Public Sub WorkProcessUsageListsTheComponentPositions()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Assert.Equal("930101$!$Gehäuse", dorrador.BusinessTasks.Manufacturing.Workprocesses.Functions.msCheckWorkProcessUsage(oClientInfo, 9351))
         Assert.Equal("", dorrador.BusinessTasks.Manufacturing.Workprocesses.Functions.msCheckWorkProcessUsage(oClientInfo, 9352))
     End Sub
 
     <Fact>
     Public Sub WorkcenterLoadsItsRowAndMissesAnUnknownOne()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim oWorkcenter As New dorrador.BusinessTasks.Manufacturing.WorkCenters.Workcenter
         Assert.True(oWorkcenter.gbLoad(oClientInfo, 9361))
         Assert.Equal("Drehbank", oWorkcenter.oMember.sProp("Name1"))

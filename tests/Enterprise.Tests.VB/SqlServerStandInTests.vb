@@ -13,21 +13,10 @@ Public Class SqlServerStandInTests
 
     ' The session in use: a recent last access keeps License.gsGetClientInfo from checking the
     ' licence again, as for any client that is working.
-    Private Shared Function goSession() As ClientInfo
-        Using cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise")
-            cnn.Open()
-            Dim cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn)
-            Dim oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40)
-            oParam.Value = sClientID
-            cmd.Parameters.Add(oParam)
-            cmd.ExecuteNonQuery()
-        End Using
-        Return ClientLogin.goGetClientInfo(sClientID, "")
-    End Function
 
     <Fact>
     Public Sub RecordsetReadsJoinedRowsByParameter()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "c.ClientID, u.UserName", "tsClients c WITH (NOLOCK) INNER JOIN tsUsers u WITH (NOLOCK) ON u.UserInitials=c.UserInitials",
                                                  "c.ClientID=@ClientID", New QueryParams("ClientID", sClientID), "", "", wfEnumDataSources.wfDataSourceGlobal)
         Assert.False(rs.EOF)
@@ -39,7 +28,7 @@ Public Class SqlServerStandInTests
 
     <Fact>
     Public Sub TSqlFunctionsGiveSqlServersResults()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Assert.Equal("01.02.2024", DataMethods.gsGetDBValue(oClientInfo, "CONVERT(nvarchar(10), DATEADD(dd, 1, '20240131'), 104)", ""))
         Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "DATEDIFF(month, '20240115', '20240301')", ""))
         Assert.Equal(Date.Today, DataMethods.gdtGetDBValue(oClientInfo, "DATEADD(dd, 0, DATEDIFF(dd, 0, GETDATE()))", ""))
@@ -49,7 +38,7 @@ Public Class SqlServerStandInTests
 
     <Fact>
     Public Sub RolledBackTransactionKeepsNothingAndOutlivesADuplicateKey()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim oParams As New QueryParams("ClientID", sClientID)
         oParams.AddParamString("ValueName", "StandInTransaction")
         oParams.AddParamString("NewValue", "1")
@@ -71,7 +60,7 @@ Public Class SqlServerStandInTests
 
     <Fact>
     Public Sub RecordIDsComeFromTheStoredProcedureInTurn()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim lFirst = RecordID.glGetNextRecordID(oClientInfo, "tsStandInTest", wfEnumDataSources.wfDataSourceGlobal)
         Assert.Equal(lFirst + 1, RecordID.glGetNextRecordID(oClientInfo, "tsStandInTest", wfEnumDataSources.wfDataSourceGlobal))
     End Sub

@@ -10,21 +10,9 @@ Public Class StockVariantsTests
 
     Private Const sClientID As String = "wf00000000-0000-0000-0000-000000000001"
 
-    Private Shared Function goSession() As ClientInfo
-        Using cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise")
-            cnn.Open()
-            Dim cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn)
-            Dim oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40)
-            oParam.Value = sClientID
-            cmd.Parameters.Add(oParam)
-            cmd.ExecuteNonQuery()
-        End Using
-        Return ClientLogin.goGetClientInfo(sClientID, "")
-    End Function
-
     <Fact>
     Public Sub VariantIsCreatedOnceForItsDimensionValues()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Dim lVariantID = StockVariant.glSetVariantID(oClientInfo, 9561, "1-11_2-22")
         Assert.True(lVariantID > 0)
         Assert.Equal(lVariantID, StockVariant.glSetVariantID(oClientInfo, 9561, "1-11_2-22"))
@@ -35,7 +23,7 @@ Public Class StockVariantsTests
 
     <Fact>
     Public Sub UnknownCombinationHasNoVariant()
-        Dim oClientInfo = goSession()
+        Dim oClientInfo = goSession(sClientID)
         Assert.Equal(-1, StockVariant.glGetVariantID(oClientInfo, 9561, "1-12_2-21"))
     End Sub
 

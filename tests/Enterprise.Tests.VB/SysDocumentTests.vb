@@ -16,18 +16,6 @@ Public Class SysDocumentTests
     Private Const sEmployee As String = "wf00000000-0000-0000-0000-000000000009"
     Private Const sProcess As String = "DocumentUsageType"
 
-    Private Shared Function goSession(sClientID As String) As ClientInfo
-        Using cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise")
-            cnn.Open()
-            Dim cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn)
-            Dim oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40)
-            oParam.Value = sClientID
-            cmd.Parameters.Add(oParam)
-            cmd.ExecuteNonQuery()
-        End Using
-        Return ClientLogin.goGetClientInfo(sClientID, "")
-    End Function
-
     ' A private document: its bytes in the binary store, its row in tdDocuments.
     Private Shared Function glAddPrivateDocument(oClientInfo As ClientInfo, abyBin As Byte()) As Integer
         Dim lPrivID = DocStorage.glStoreBinary(oClientInfo, abyBin, "note")

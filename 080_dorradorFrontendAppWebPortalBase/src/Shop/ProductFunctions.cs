@@ -43,7 +43,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
                 lVariantID > 0 ? lVariantID : -1);
         }
 
-        /// <summary>The customer's sales tax key for a product (0: the customer's key of the tax matrix without a product).</summary>
+        /// <summary>The customer's sales tax key for a product valid today (product 0: the key of the tax matrix without a product).</summary>
         public static int glGetTaxKey(PortalInfo oPortalInfo, int lProductID = 0)
         {
             ClientInfo oClientInfo = oPortalInfo.oClientInfo;
@@ -51,7 +51,60 @@ namespace dorrador.FrontendApp.WebPortal.Shop
                 new QueryParams("CustomerID", glGetTemplateCustomer(oPortalInfo)));
             if (frs == null || frs.EOF) return 0;
             int lTaxGroup = Tax.glGetTaxGroup(oClientInfo, true, lProductID, frs[0].lValue, frs[1].sValue);
-            return Tax.glGetTaxKey(oClientInfo, lTaxGroup, frs[1].sValue, oClientInfo.oClientProperties.dtBookingDate);
+            return Tax.glGetTaxKey(oClientInfo, lTaxGroup, frs[1].sValue, DateTime.Today);
         }
-    }
+
+        /// <summary>
+        /// The clause of a shop's product list: active, not hidden products of the shop's start
+        /// catalog and assigned catalogs that the customer may see, narrowed by the visitor's
+        /// search text (portal parameter SearchText) unless the list takes no search.
+        /// </summary>
+        public static string gsGetProductListClause(PortalInfo oPortalInfo, string sDataSourceName, string sListName, bool bNoSearch)
+        {
+            string sClause = "tdProducts.InActive=0 AND tdWebshopProducts.HideProduct=0";
+            string sMain = ShopFunctions.msGetMainCatalogClause(oPortalInfo);
+            if (sMain != "") sClause += " AND " + sMain;
+            string sApproval = ShopFunctions.msGetApprovalClause(oPortalInfo);
+            if (sApproval != "") sClause += " AND " + sApproval;
+            string sAssign = ShopFunctions.gsGetCatalogAssignClause(oPortalInfo);
+            if (sAssign != "")
+                sClause += " AND tdProducts.ProductID IN (SELECT ProductID FROM tdProductCatalogProducts WHERE CatalogID IN (SELECT tdProductCatalogs.CatalogID FROM tdProductCatalogs WHERE " + sAssign + "))";
+            string sSearch = bNoSearch ? "" : Toolfunctions.gsGetWebPortalParam(oPortalInfo, "SearchText").Trim();
+            if (sSearch != "")
+            {
+                string sLike = DataTools.gsStr2Sql("%" + sSearch + "%");
+                sClause += " AND (tdProducts.ProductNumber LIKE " + sLike + " OR tdProducts.Name1 LIKE " + sLike + ")";
+            }
+            return sClause;
+        }
+
+        /// <summary>
+        /// Sets of a combination product (tdProductCombinations) that its stock parts allow in the
+        /// division: lMode 0 from stock, 1 from availability (stock plus planned quantities).
+        /// </summary>
+        public static bool gbGetCombinationsStock(ClientInfo oClientInfo, int lProductID, int lVariantID, int lMode, ref decimal cStock, int lDivisionNr)
+        {
+            QueryParams oParams = new QueryParams();
+            oParams.AddParam("MainProductID", lProductID);
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "c.SubProductID,c.Quantity", "tdProductCombinations c INNER JOIN tdProducts p ON c.SubProductID=p.ProductID INNER JOIN tdProductTypes t ON p.ProductType=t.ProductTypeID",
+                "c.MainProductID=@MainProductID AND t.IsStock<>0", oParams);
+            bool bFirst = true;
+            cStock = 0;
+            while (!rs.EOF)
+            {
+                decimal cQuantity = rs.get_Item("Quantity").cValue;
+                if (cQuantity > 0)
+                {
+                    string sClause = "ProductID=" + rs.get_Item("SubProductID").lValue + " AND DivisionNr=" + lDivisionNr;
+                    decimal cPart = DataMethods.gcGetDBValue(oClientInfo, "Stock", "tdProductStockInfo", sClause + " AND VariantID=0", 0);
+                    if (lMode == 1) cPart += DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductPlanning", sClause, 0);
+                    decimal cSets = Math.Max(0, Math.Floor(cPart / cQuantity));
+                    if (bFirst || cSets < cStock) cStock = cSets;
+                    bFirst = false;
+                }
+                rs.MoveNext();
+            }
+            return true;
+        }
+}
 }

@@ -1,0 +1,102 @@
+using System.Data;
+using dorrador.FrontendSystem.AspReports;
+using dorrador.Sys.Data;
+using dorrador.Sys.DataConnection;
+using Xunit;
+
+// 071 SmartReport engine: report 9001 of the schema (a page header with a label, a position block
+// fed by the Leadlists report page, rows with a data label and a barcode field of 070).
+public class ReportEngineTests
+{
+    const string ClientID = "wf00000000-0000-0000-0000-000000000001";
+
+    static ClientInfo goSession()
+    {
+        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
+        {
+            cnn.Open();
+            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
+            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
+            oParam.Value = ClientID;
+            cmd.Parameters.Add(oParam);
+            cmd.ExecuteNonQuery();
+        }
+        return ClientLogin.goGetClientInfo(ClientID, "");
+    }
+
+    [Fact]
+    public void ReportPageObjectComesFromItsReportingPageRow()
+    {
+        var oClientInfo = goSession();
+        var oRpt = SmartReportTools.goGenerateReportPageObject(oClientInfo, "Leadlists");
+        Assert.Equal("dorrador.BusinessTasks.Reporting.CRMMainLists.Leadlists", oRpt.GetType().FullName);
+        var rs = oRpt.grsGetRptBody(oClientInfo, "<DlgParams></DlgParams>", 1);
+        Assert.Equal("L-0001", rs["Leadnummer"].sValue);
+    }
+
+    [Fact]
+    public void SmartReportRendersSectionsAndRowsOfItsReportDataSourceToHtml()
+    {
+        var oClientInfo = goSession();
+        var oReport = new SmartReport();
+        Assert.True(oReport.bInitReport(oClientInfo, 9001, false));
+        string sHtml = oReport.gsGetHTML(true);
+        Assert.Contains("Leadliste", sHtml);
+        Assert.Contains("L-0001", sHtml);
+        Assert.Contains("L-0002", sHtml);
+        Assert.Contains("data:image/bmp;base64,", sHtml);
+        Assert.Matches("id=\"9204\"[^>]*>2</div>", sHtml);
+    }
+
+    // The position block's report data source takes the parameters stored for the client per
+    // section: the lead state filter leaves one lead, and the footer's count follows it.
+    [Fact]
+    public void SectionParametersFilterTheRowsAndTheFooterCountsThem()
+    {
+        var oClientInfo = goSession();
+        ClientValues.gbSetClientValue(oClientInfo, "SmartReportDataParams_9102", "<DlgParams><txtLeadState>2</txtLeadState></DlgParams>");
+        try
+        {
+            var oReport = new SmartReport();
+            Assert.True(oReport.bInitReport(oClientInfo, 9001, false));
+            string sHtml = oReport.gsGetHTML(true);
+            Assert.Contains("L-0002", sHtml);
+            Assert.DoesNotContain("L-0001", sHtml);
+            Assert.Matches("id=\"9204\"[^>]*>1</div>", sHtml);
+        }
+        finally
+        {
+            ClientValues.gbSetClientValue(oClientInfo, "SmartReportDataParams_9102", "");
+        }
+    }
+
+    // 137: the open target stocks, created through the engine from their reporting page: stock
+    // against target per product and warehouse; chkOnlyOpen keeps those below their target.
+    [Fact]
+    public void TargetStocksShowStockAgainstTargetAndOnlyOpenFilters()
+    {
+        var oClientInfo = goSession();
+        // The stock rows again, since a stock check elsewhere rebuilds stock from its journal.
+        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
+        {
+            cnn.Open();
+            DBConnection.GetCommand("DELETE FROM tdStockWarehouses WHERE StockWarehouseID IN (9371,9372); DELETE FROM tdStockMain WHERE StockMainID IN (9371,9372); " +
+                "INSERT INTO tdStockMain (StockMainID, ProductID, Quantity, Unit) VALUES (9371, 9371, 12, 'Stk'), (9372, 9372, 2, 'Stk'); " +
+                "INSERT INTO tdStockWarehouses (StockWarehouseID, StockMainID, WarehouseID, WarehouseQuantity, WarehouseUnit) VALUES (9371, 9371, 9371, 12, 'Stk'), (9372, 9372, 9371, 2, 'Stk')", cnn).ExecuteNonQuery();
+        }
+        var oRpt = SmartReportTools.goGenerateReportPageObject(oClientInfo, "RptTargetStocksOpen");
+        const string sRange = "<txtProductFromExt>P-9371</txtProductFromExt><txtProductToExt>P-9372</txtProductToExt>";
+        var rs = oRpt.grsGetRptBody(oClientInfo, "<DlgParams>" + sRange + "</DlgParams>", 1);
+        rs.MoveFirst(); // as the engine does after the body call
+        Assert.Equal("P-9371", rs["ProductNumber"].sValue);
+        Assert.Equal("12", rs["DisplayStock"].sValue);
+        Assert.Equal("10", rs["DisplayTarget"].sValue);
+        rs.MoveNext();
+        Assert.Equal("P-9372", rs["ProductNumber"].sValue);
+        rs = oRpt.grsGetRptBody(oClientInfo, "<DlgParams>" + sRange + "<chkOnlyOpen>1</chkOnlyOpen></DlgParams>", 1);
+        rs.MoveFirst();
+        Assert.Equal(1, rs.RecordCount);
+        Assert.Equal("P-9372", rs["ProductNumber"].sValue);
+        Assert.Equal("2", rs["DisplayStock"].sValue);
+    }
+}

@@ -1,0 +1,115 @@
+using System.Data;
+using dorrador.BusinessTasks.Sales.Orders;
+using dorrador.Sys.Data;
+using dorrador.Sys.DataConnection;
+using Xunit;
+
+// 144 sales orders with the parts built in its assembly (151 stock sessions, 153 reservations,
+// 104 CRM marketing, 105 CRM sales, 045 coupons), 046 commissions and 149 inventory, through their
+// own calls against the PostgreSQL stand-in (rows in db/schema.sql, section 144).
+public class SalesOrdersTests
+{
+    const string ClientID = "wf00000000-0000-0000-0000-000000000001";
+
+    static ClientInfo goSession()
+    {
+        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
+        {
+            cnn.Open();
+            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
+            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
+            oParam.Value = ClientID;
+            cmd.Parameters.Add(oParam);
+            cmd.ExecuteNonQuery();
+        }
+        return ClientLogin.goGetClientInfo(ClientID, "");
+    }
+
+    static SalesOrder goNewOrder(ClientInfo oClientInfo, int lOrderType, decimal cQuantity)
+    {
+        // The seeded tax matrix row of customer and product (tax group 1, 19 %): the tax matrix
+        // dialog's test (BaseAccountingTests.vb) saves a matrix without it.
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTaxMatrix (TaxProduct,TaxBusinessPartner,SalesTax,TaxGroup,TaxGroupThreshold) " +
+            "SELECT 1,1,-1,1,1 WHERE NOT EXISTS (SELECT 1 FROM tdTaxMatrix WHERE TaxProduct=1 AND TaxBusinessPartner=1 AND SalesTax=-1)");
+        SalesOrder oOrder = SalesOrderMethods2.goCreateSalesOrder(oClientInfo, lOrderType, "", 9470);
+        Assert.NotNull(oOrder);
+        // The tax key of a position is the one valid at its (the order's) delivery date.
+        oOrder.oMember.set_Prop("DeliveryDate", System.DateTime.Today);
+        var oPos = new SalesOrderPos();
+        Assert.True(oPos.gbNew(oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct));
+        Assert.True(SalesOrderPosMethods.gbSetProduct(oClientInfo, oOrder, oPos, 9471, true));
+        oPos.oMember.set_Prop("Quantity", cQuantity);
+        oOrder.Positions.bAdd(oPos, -1);
+        Assert.True(SalesOrderMethods.gbRecalcOrder(oClientInfo, oOrder));
+        return oOrder;
+    }
+
+    [Fact]
+    public void OrderWithAPositionIsPricedTaxedAndSaved()
+    {
+        var oClientInfo = goSession();
+        SalesOrder oOrder = goNewOrder(oClientInfo, 2, 5);
+        // 5 at the customer price 10 (147), 19 % tax.
+        Assert.Equal(9.5m, oOrder.oMember["TaxSum", 0m]);
+        Assert.Equal(59.5m, oOrder.oMember["OrderSumGross", 0m]);
+        int lOrderID = SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, true);
+        Assert.True(lOrderID > 0, oClientInfo.oErrors.sErrText() + oOrder.oMember.get_sProp("Message", ""));
+        Assert.Equal(59.5m, DataMethods.gcGetDBValue(oClientInfo, "OrderSumGross", "tdSalesOrders", "OrderID=" + lOrderID));
+    }
+
+    [Fact]
+    public void OrderWithoutPaymentConditionIsNotSaved()
+    {
+        var oClientInfo = goSession();
+        SalesOrder oOrder = goNewOrder(oClientInfo, 2, 1);
+        // The customer's payment condition is taken over; without one the final save is refused.
+        Assert.True(SalesOrderMethods.gbSetPayment(oClientInfo, oOrder, 0));
+        Assert.Equal(0, SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, true));
+        Assert.Contains("Zahlungskonditionen", oOrder.oMember.get_sProp("Message", ""));
+    }
+
+    [Fact]
+    public void InventoryCountOfANewProductAddsItsPositionAndTheCancelRemovesIt()
+    {
+        var oClientInfo = goSession();
+        int lInventoryID = 94900 + RecordID.glGetNextRecordID(oClientInfo, "tdInventory");
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdInventory (InventoryID, InventoryDesc) VALUES (@ID, 'Test')", new QueryParams("ID", lInventoryID));
+        var oPos = new dorrador.BusinessTasks.Stock.StockInventory.InventoryPos { lInventoryID = lInventoryID, lWarehouseID = 9521, lProductID = 9471, cBalanceCount = 4 };
+        Assert.True(oPos.gbUpdateInventoryPos(oClientInfo, System.DateTime.Today));
+        Assert.Equal(1, oPos.lInventoryPosID);
+        Assert.Equal(4m, DataMethods.gcGetDBValue(oClientInfo, "BalanceCount", "tdInventoryPos", "PosID=" + oPos.lPosID));
+        // A product that does not exist gets no position.
+        var oUnknown = new dorrador.BusinessTasks.Stock.StockInventory.InventoryPos { lInventoryID = lInventoryID, lWarehouseID = 9521, lProductID = 999999 };
+        Assert.False(oUnknown.gbUpdateInventoryPos(oClientInfo, System.DateTime.Today));
+        Assert.Equal("", new dorrador.BusinessTasks.Stock.StockInventory.InventoryCancel().sCancelInventory(oClientInfo, lInventoryID));
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "PosID", "tdInventoryPos", "InventoryID=" + lInventoryID));
+    }
+
+    [Fact]
+    public void CouponNumberIsCheckedRedeemedOnceAndReset()
+    {
+        var oClientInfo = goSession();
+        int lNumberID = dorrador.BusinessTasks.Sales.Coupons.CouponMethods.glCreateNewNumber(oClientInfo, 9611);
+        Assert.True(lNumberID > 0, oClientInfo.oErrors.sErrText());
+        string sNumber = dorrador.BusinessTasks.Sales.Coupons.CouponMethods.gsGetNumber(oClientInfo, lNumberID);
+        Assert.StartsWith("GS-", sNumber);
+        Assert.Equal(dorrador.BusinessTasks.Sales.Coupons.CouponMethods.wfSalesCouponErrors.wfNoError, dorrador.BusinessTasks.Sales.Coupons.CouponMethods.glCheckCoupon(oClientInfo, sNumber));
+        dorrador.BusinessTasks.Sales.Coupons.CouponMethods.glSetCouponUsed(oClientInfo, lNumberID, 9470, 0);
+        Assert.Equal(dorrador.BusinessTasks.Sales.Coupons.CouponMethods.wfSalesCouponErrors.wfErrUsed, dorrador.BusinessTasks.Sales.Coupons.CouponMethods.glCheckCoupon(oClientInfo, sNumber));
+        Assert.True(dorrador.BusinessTasks.Sales.Coupons.CouponMethods.gbResetCouponUsed(oClientInfo, lNumberID));
+        Assert.Equal(dorrador.BusinessTasks.Sales.Coupons.CouponMethods.wfSalesCouponErrors.wfNoError, dorrador.BusinessTasks.Sales.Coupons.CouponMethods.glCheckCoupon(oClientInfo, sNumber));
+        // A number nobody issued fails.
+        Assert.Equal(dorrador.BusinessTasks.Sales.Coupons.CouponMethods.wfSalesCouponErrors.wfErrFail, dorrador.BusinessTasks.Sales.Coupons.CouponMethods.glCheckCoupon(oClientInfo, "GS-NONE"));
+    }
+
+    [Fact]
+    public void ProductIsReservedForAnAddressAndReleased()
+    {
+        var oClientInfo = goSession();
+        int lReservationPosID = dorrador.BusinessTasks.Stock.StockReservation.ReservationFunctions.glInsertProduct(oClientInfo, 9470, 9471, 0, "");
+        Assert.True(lReservationPosID > 0, oClientInfo.oErrors.sErrText());
+        Assert.Equal(9470, DataMethods.glGetDBValue(oClientInfo, "r.AddressID", "tdStockReservations r INNER JOIN tdStockReservationPositions p ON p.ReservationID=r.ReservationID", "p.ReservationPosID=" + lReservationPosID));
+        Assert.True(dorrador.BusinessTasks.Stock.StockReservation.ReservationFunctions.gbDeleteProduct(oClientInfo, lReservationPosID));
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "ReservationPosID", "tdStockReservationPositions", "ReservationPosID=" + lReservationPosID));
+    }
+}
