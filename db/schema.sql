@@ -2375,3 +2375,9 @@ INSERT INTO tdPurchaseOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, PosTyp
 INSERT INTO tdBlanketPurchaseOrders (BlanketOrderID, BlanketOrderNumber, PurchaseOrderID) VALUES (9681, 'R-9681', 9681);
 INSERT INTO tdBlanketPurchaseOrderProducts (BlanketOrderProductID, BlanketOrderID, ProductID, InitialPurchaseOrderPosID) VALUES (968101, 9681, 9651, 968101);
 INSERT INTO tdBlanketPurchaseOrderProductPos (ProductPosID, BlanketOrderProductID, BlanketOrderID, Quantity, DeliveryDate) VALUES (968111, 968101, 9681, 20, '2026-05-04');
+-- 119's handlers of the purchase order's save (blanket quantities, call-offs) and delete.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('PurchaseOrder', 'Save', 1, 1, 4, 'dorrador.BusinessTasks.Purchase.BlanketOrders', 'dorrador.BusinessTasks.Purchase.BlanketOrders.SavePurchaseOrder'),
+  ('PurchaseOrder', 'Save', 2, 1, 4, 'dorrador.BusinessTasks.Purchase.BlanketOrders', 'dorrador.BusinessTasks.Purchase.BlanketOrders.SavePurchaseOrder'),
+  ('PurchaseOrder', 'Delete', 1, 1, 4, 'dorrador.BusinessTasks.Purchase.BlanketOrders', 'dorrador.BusinessTasks.Purchase.BlanketOrders.DeletePurchaseOrder'),
+  ('PurchaseOrder', 'Delete', 2, 1, 4, 'dorrador.BusinessTasks.Purchase.BlanketOrders', 'dorrador.BusinessTasks.Purchase.BlanketOrders.DeletePurchaseOrder');

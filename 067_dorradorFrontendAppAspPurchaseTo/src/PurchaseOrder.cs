@@ -371,7 +371,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         /// <summary>
         /// Speichert Kopf, Positionen (ohne die als gelöscht markierten), Varianten, Referenzen und Steuersummen. Gibt die OrderID zurück, 0 bei Fehler
         /// (Meldung in oMember "Message"). bComplete = false speichert den Vorgang als nicht abgeschlossen.
-        /// Vor dem Speichern geht das Ereignis PurchaseOrder/Save an die Handler.
+        /// Vor und nach dem Speichern geht das Ereignis PurchaseOrder/Save (Parameter -1 = abgeschlossen, 0 = nicht) an die Handler.
         /// </summary>
         public static int glSavePurchaseOrder(ClientInfo oClientInfo, PurchaseOrder oOrder, bool bComplete = false)
         {
@@ -396,7 +396,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                     if (oOrder.oMember.get_sProp("OrderNumber") == "") oOrder.oMember.set_Prop("OrderNumber", lOrderID.ToString());
                 }
 
-                if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "PurchaseOrder", "Save", lOrderID.ToString(), oOrder, ref sMessage))
+                if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "PurchaseOrder", "Save", bComplete ? "-1" : "0", oOrder, ref sMessage))
                 {
                     oOrder.oMember.set_Prop("Message", sMessage);
                     if (bNew) oOrder.oMember.set_Prop("OrderID", 0);
@@ -443,7 +443,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                     mbInsert(oClientInfo, "tdPurchaseOrderTax", oTax.oMember);
                 }
 
-                SysEvents.gbRaiseAfterEventObject(oClientInfo, "PurchaseOrder", "Save", lOrderID.ToString(), oOrder, ref sMessage);
+                SysEvents.gbRaiseAfterEventObject(oClientInfo, "PurchaseOrder", "Save", bComplete ? "-1" : "0", oOrder, ref sMessage);
                 return lOrderID;
             }
             catch (Exception ex)

@@ -1,3 +1,4 @@
+using static TestSession;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -27,20 +28,6 @@ public class AccountingTests
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
     const string HouseIBAN = "DE89370400440532013000";
     const string SupplierIBAN = "DE02120300000000202051";
-
-    static ClientInfo goSession()
-    {
-        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
-        {
-            cnn.Open();
-            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
-            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
-            oParam.Value = ClientID;
-            cmd.Parameters.Add(oParam);
-            cmd.ExecuteNonQuery();
-        }
-        return ClientLogin.goGetClientInfo(ClientID, "");
-    }
 
     static void Exec(ClientInfo oClientInfo, string sSql)
     {

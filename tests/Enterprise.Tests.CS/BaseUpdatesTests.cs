@@ -1,3 +1,4 @@
+using static TestSession;
 using System.Data;
 using System.IO;
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
@@ -18,19 +19,6 @@ public class BaseUpdatesTests
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
 
     // A fresh ClientInfo for the session that db/schema.sql holds as a successful login leaves it.
-    static ClientInfo goSession()
-    {
-        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
-        {
-            cnn.Open();
-            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
-            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
-            oParam.Value = ClientID;
-            cmd.Parameters.Add(oParam);
-            cmd.ExecuteNonQuery();
-        }
-        return ClientLogin.goGetClientInfo(ClientID, "");
-    }
 
     static string gsAppPath()
     {

@@ -1,3 +1,4 @@
+using static TestSession;
 using System.Data;
 using System.IO;
 using System.Net;
@@ -14,20 +15,6 @@ using Xunit;
 public class EmailTests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
-
-    static ClientInfo goSession()
-    {
-        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
-        {
-            cnn.Open();
-            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
-            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
-            oParam.Value = ClientID;
-            cmd.Parameters.Add(oParam);
-            cmd.ExecuteNonQuery();
-        }
-        return ClientLogin.goGetClientInfo(ClientID, "");
-    }
 
     static string msReceiveOne(TcpListener oListener)
     {

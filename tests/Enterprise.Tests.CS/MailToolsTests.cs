@@ -1,3 +1,4 @@
+using static TestSession;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -20,20 +21,6 @@ using Xunit;
 public class MailToolsTests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
-
-    static ClientInfo goSession()
-    {
-        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
-        {
-            cnn.Open();
-            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
-            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
-            oParam.Value = ClientID;
-            cmd.Parameters.Add(oParam);
-            cmd.ExecuteNonQuery();
-        }
-        return ClientLogin.goGetClientInfo(ClientID, "");
-    }
 
     static void mFolder(ClientInfo oClientInfo, int lFolderID, string sType, string sOwner = "MT1", int lParentID = 0)
     {
@@ -407,7 +394,6 @@ public class MailToolsTests
         oListener.Stop();
         DataMethods2.glDBDelete(oClientInfo, "tsSettings", "Setting LIKE 'DorradorMailService%'");
     }
-
 
     [Fact]
     public void KeywordReportZippedInAMailIsImportedByTheFolderRule()

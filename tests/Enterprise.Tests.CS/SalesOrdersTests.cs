@@ -1,3 +1,4 @@
+using static TestSession;
 using System.Data;
 using dorrador.BusinessTasks.Sales.Orders;
 using dorrador.Sys.Data;
@@ -10,20 +11,6 @@ using Xunit;
 public class SalesOrdersTests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
-
-    static ClientInfo goSession()
-    {
-        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
-        {
-            cnn.Open();
-            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
-            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
-            oParam.Value = ClientID;
-            cmd.Parameters.Add(oParam);
-            cmd.ExecuteNonQuery();
-        }
-        return ClientLogin.goGetClientInfo(ClientID, "");
-    }
 
     static SalesOrder goNewOrder(ClientInfo oClientInfo, int lOrderType, decimal cQuantity)
     {

@@ -1,3 +1,4 @@
+using static TestSession;
 using System.Data;
 using dorrador.Sys.Data;
 using dorrador.Sys.DataConnection;
@@ -11,19 +12,6 @@ public class StockLockTests
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
 
     // A fresh ClientInfo (and so an empty session cache) for the working session.
-    static ClientInfo goSession()
-    {
-        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
-        {
-            cnn.Open();
-            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
-            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
-            oParam.Value = ClientID;
-            cmd.Parameters.Add(oParam);
-            cmd.ExecuteNonQuery();
-        }
-        return ClientLogin.goGetClientInfo(ClientID, "");
-    }
 
     // Warehouse 9101 with its sub-warehouse 9102 in the session's division; products 9201, 9202.
     static ClientInfo goPrepare()

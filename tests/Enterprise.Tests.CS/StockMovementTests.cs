@@ -1,3 +1,4 @@
+using static TestSession;
 using System;
 using System.Data;
 using dorrador.Sys.Data;
@@ -17,20 +18,6 @@ using Lock = dorrador.BusinessTasks.Stock.StockLock.StockLock;
 public class StockMovementTests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
-
-    static ClientInfo goSession()
-    {
-        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
-        {
-            cnn.Open();
-            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
-            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
-            oParam.Value = ClientID;
-            cmd.Parameters.Add(oParam);
-            cmd.ExecuteNonQuery();
-        }
-        return ClientLogin.goGetClientInfo(ClientID, "");
-    }
 
     // The stock and journals of a product start empty.
     static ClientInfo goPrepare(int lProductID)

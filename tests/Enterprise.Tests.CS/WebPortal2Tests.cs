@@ -1,3 +1,4 @@
+using static TestSession;
 using System.Data;
 using System.Web;
 using dorrador.FrontendApp.WebPortal.Base;
@@ -16,20 +17,6 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
     public WebPortal2Tests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
-    }
-
-    static ClientInfo goSession()
-    {
-        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
-        {
-            cnn.Open();
-            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
-            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
-            oParam.Value = ClientID;
-            cmd.Parameters.Add(oParam);
-            cmd.ExecuteNonQuery();
-        }
-        return ClientLogin.goGetClientInfo(ClientID, "");
     }
 
     static WPPage goPage(ClientInfo oClientInfo, int lPageID, string sQuery)

@@ -1,3 +1,4 @@
+using static TestSession;
 using System.Data;
 using dorrador.Sys.Data;
 using dorrador.Sys.DataConnection;
@@ -9,20 +10,6 @@ using Xunit;
 public class WorkflowTests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
-
-    static ClientInfo goSession()
-    {
-        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
-        {
-            cnn.Open();
-            var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
-            var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
-            oParam.Value = ClientID;
-            cmd.Parameters.Add(oParam);
-            cmd.ExecuteNonQuery();
-        }
-        return ClientLogin.goGetClientInfo(ClientID, "");
-    }
 
     // One rule on event 9101 whose conditions are given as (ParamName, Operator, ParamValue, AndCondition).
     static ClientInfo goRule(params (string, int, string, int)[] aConditions)
