@@ -1614,7 +1614,7 @@ ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxKey integer NOT NUL
   ADD COLUMN IF NOT EXISTS DefaultCostCenterID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DefaultCostObjectiveID integer NOT NULL DEFAULT 0;
 
 -- ---------------------------------------------------------------------------------------------
--- Report lists, part 2 (issue 8): the report classes of 130, 131, 133, 134, 136, 138, 139 by their
+-- Report lists, part 2 (issue 8): the report classes of 127-131, 133, 134, 136, 138, 139 by their
 -- reporting names (the purchase twins of 136's classes and 139's Ratings under a prefix).
 -- ---------------------------------------------------------------------------------------------
 INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
@@ -1693,6 +1693,46 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
   ('WPOnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPOnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal.WPOnlineShopOrders'),
   ('WPOrderedProducts', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPOrderedProducts', 'dorrador.BusinessTasks.Reporting.WebPortal.WPOrderedProducts'),
   ('WPWebShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPWebShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal.WPWebShopOrders')
+ON CONFLICT DO NOTHING;
+-- 127 PurchaseDispo, 128 PurchaseHistory (its record cards twinned in 135 under the prefix Purchase)
+-- and 129 PurchaseOrders.
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('BasicProductionCharges', 'dorrador.BusinessTasks.Reporting.PurchaseDispo', 'BasicProductionCharges', 'dorrador.BusinessTasks.Reporting.PurchaseDispo.BasicProductionCharges'),
+  ('BasicProductionOrderDetails', 'dorrador.BusinessTasks.Reporting.PurchaseDispo', 'BasicProductionOrderDetails', 'dorrador.BusinessTasks.Reporting.PurchaseDispo.BasicProductionOrderDetails'),
+  ('BasicProductionOrders', 'dorrador.BusinessTasks.Reporting.PurchaseDispo', 'BasicProductionOrders', 'dorrador.BusinessTasks.Reporting.PurchaseDispo.BasicProductionOrders'),
+  ('BasicProductionResults', 'dorrador.BusinessTasks.Reporting.PurchaseDispo', 'BasicProductionResults', 'dorrador.BusinessTasks.Reporting.PurchaseDispo.BasicProductionResults'),
+  ('DispoBatch', 'dorrador.BusinessTasks.Reporting.PurchaseDispo', 'DispoBatch', 'dorrador.BusinessTasks.Reporting.PurchaseDispo.DispoBatch'),
+  ('DispoInfoList', 'dorrador.BusinessTasks.Reporting.PurchaseDispo', 'DispoInfoList', 'dorrador.BusinessTasks.Reporting.PurchaseDispo.DispoInfoList'),
+  ('DispoReferences', 'dorrador.BusinessTasks.Reporting.PurchaseDispo', 'DispoReferences', 'dorrador.BusinessTasks.Reporting.PurchaseDispo.DispoReferences'),
+  ('GeneratedOrders', 'dorrador.BusinessTasks.Reporting.PurchaseDispo', 'GeneratedOrders', 'dorrador.BusinessTasks.Reporting.PurchaseDispo.GeneratedOrders'),
+  ('StockNotifyList', 'dorrador.BusinessTasks.Reporting.PurchaseDispo', 'StockNotifyList', 'dorrador.BusinessTasks.Reporting.PurchaseDispo.StockNotifyList'),
+  ('PurchaseCharges', 'dorrador.BusinessTasks.Reporting.PurchaseHistory', 'Charges', 'dorrador.BusinessTasks.Reporting.PurchaseHistory.Charges'),
+  ('PurchaseProducts', 'dorrador.BusinessTasks.Reporting.PurchaseHistory', 'Products', 'dorrador.BusinessTasks.Reporting.PurchaseHistory.Products'),
+  ('PurchaseSerialNumbers', 'dorrador.BusinessTasks.Reporting.PurchaseHistory', 'SerialNumbers', 'dorrador.BusinessTasks.Reporting.PurchaseHistory.SerialNumbers'),
+  ('SupplierOrders', 'dorrador.BusinessTasks.Reporting.PurchaseHistory', 'SupplierOrders', 'dorrador.BusinessTasks.Reporting.PurchaseHistory.SupplierOrders'),
+  ('SupplierProducts', 'dorrador.BusinessTasks.Reporting.PurchaseHistory', 'SupplierProducts', 'dorrador.BusinessTasks.Reporting.PurchaseHistory.SupplierProducts'),
+  ('ChargeableOrders', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'ChargeableOrders', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.ChargeableOrders'),
+  ('DelayedOrders', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'DelayedOrders', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.DelayedOrders'),
+  ('DeliveryJournal', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'DeliveryJournal', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.DeliveryJournal'),
+  ('DeliveryJournalBill', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'DeliveryJournalBill', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.DeliveryJournalBill'),
+  ('ExternalProductOrdersForDeletedPO', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'ExternalProductOrdersForDeletedPO', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.ExternalProductOrdersForDeletedPO'),
+  ('ExternalProductionOpenProvidings', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'ExternalProductionOpenProvidings', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.ExternalProductionOpenProvidings'),
+  ('ExternalProductionOrders', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'ExternalProductionOrders', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.ExternalProductionOrders'),
+  ('ExternalProductionProducts', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'ExternalProductionProducts', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.ExternalProductionProducts'),
+  ('ExternalProductionPurchaseOrderStock', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'ExternalProductionPurchaseOrderStock', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.ExternalProductionPurchaseOrderStock'),
+  ('InvoiceJournal', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'InvoiceJournal', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.InvoiceJournal'),
+  ('InvoiceJournalFinal', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'InvoiceJournalFinal', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.InvoiceJournalFinal'),
+  ('InvoiceJournalInfo', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'InvoiceJournalInfo', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.InvoiceJournalInfo'),
+  ('NotInvoicedDeliveries', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'NotInvoicedDeliveries', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.NotInvoicedDeliveries'),
+  ('OpenOffers', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'OpenOffers', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.OpenOffers'),
+  ('OrderJournal', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'OrderJournal', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.OrderJournal'),
+  ('OrderReminderJournal', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'OrderReminderJournal', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.OrderReminderJournal'),
+  ('OrderStates', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'OrderStates', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.OrderStates'),
+  ('PriceRequestsJournal', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'PriceRequestsJournal', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.PriceRequestsJournal'),
+  ('ProjectOrders', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'ProjectOrders', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.ProjectOrders'),
+  ('PuOrdersInterim', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'PuOrdersInterim', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.PuOrdersInterim'),
+  ('PurchaseOrderPosFinacialList', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'PurchaseOrderPosFinacialList', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.PurchaseOrderPosFinacialList'),
+  ('TopRemindedSuppliers', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'TopRemindedSuppliers', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.TopRemindedSuppliers')
 ON CONFLICT DO NOTHING;
 -- 131 Reporting.Reminders: reminder batches, the proposal rows of open batches (sources) and the
 -- reminders of processed ones (results).
@@ -2381,3 +2421,12 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('PurchaseOrder', 'Save', 2, 1, 4, 'dorrador.BusinessTasks.Purchase.BlanketOrders', 'dorrador.BusinessTasks.Purchase.BlanketOrders.SavePurchaseOrder'),
   ('PurchaseOrder', 'Delete', 1, 1, 4, 'dorrador.BusinessTasks.Purchase.BlanketOrders', 'dorrador.BusinessTasks.Purchase.BlanketOrders.DeletePurchaseOrder'),
   ('PurchaseOrder', 'Delete', 2, 1, 4, 'dorrador.BusinessTasks.Purchase.BlanketOrders', 'dorrador.BusinessTasks.Purchase.BlanketOrders.DeletePurchaseOrder');
+
+-- ---------------------------------------------------------------------------------------------
+-- 127 (issue 8): an order generated by the dispo run that still needs rework (OrderState 0),
+-- below its supplier's minimum order value, for the GeneratedOrders report.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdPurchaseOrders ADD COLUMN IF NOT EXISTS OrderState integer NOT NULL DEFAULT 0;
+INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Matchcode, CurrUnit, OrderSum, OrderSumGross, OrderState) VALUES
+  (12701, 'B-12701', 1, 9662, '70002', 'Kleinlieferant', 'EUR', 200, 238, 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseProposalOrders (BatchID, OrderID, CreationDate, UserName, OrderBatchID) VALUES (9671, 12701, '2026-03-02', 'ADM', 12701);

@@ -113,7 +113,7 @@ namespace dorrador.BusinessTasks.CRM.Devices
             foreach (Int32 lDeviceID in lstDeviceIDs)
             {
                 if (lDeviceID == 0) continue;
-                Int32 lSupplierID = DataMethods.glGetDBValue(oClientInfo, "SupplierID", "tdDevices", "DeviceID=" + lDeviceID.ToString(),0,PublicEnums.wfEnumDataSources.wfDataSourceData);
+                Int32 lSupplierID = DataMethods.glGetDBValue(oClientInfo, "SupplierID", "tdDevices", "DeviceID=" + lDeviceID.ToString(),0,dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // A supplier already set is never overwritten; only the first order that reaches a
                 // device sets it.
                 if (lSupplierID > 0) continue;

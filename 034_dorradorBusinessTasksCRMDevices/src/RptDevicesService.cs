@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.CRM.Devices
             int lCount = DataMethods.glGetDBCount(oClientInfo, msGetSqlTable(oClientInfo, sParams, enQueryType.Body)+ joinToDevices, msGetSqlClause(oClientInfo, sParams, enQueryType.Count));
             if (lCount > 0)
 			{
-				int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.pgPreview);
+				int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				// Ceiling division: 101 rows with a page size of 50 give (100 / 50) + 1 = 3 pages.
 				// When the count is zero, zero is returned.
 				return ((lCount - 1) / lPageSize) + 1;
@@ -67,20 +67,20 @@ namespace dorrador.BusinessTasks.CRM.Devices
 			oReturnValue.gAddItem("*", "Kunde", PublicEnums.wfEnumAligns.taLeft);
 			oReturnValue.gAddItem("100", "Letzter Service", PublicEnums.wfEnumAligns.taLeft);
 			oReturnValue.gAddItem("80", "Serviceintervall", PublicEnums.wfEnumAligns.taLeft);
-			oReturnValue.gAddItem("80", "Lieferant", PublicEnums.wfEnumAligns.taLeft, "", clsRptHeader.enRptHeaderStatus.rhDisabled);
-			oReturnValue.gAddItem("80", "Standortadresse", PublicEnums.wfEnumAligns.taLeft, "", clsRptHeader.enRptHeaderStatus.rhDisabled);
-			oReturnValue.gAddItem("80", "Projekt", PublicEnums.wfEnumAligns.taLeft, "", clsRptHeader.enRptHeaderStatus.rhDisabled);
-			oReturnValue.gAddItem("80", "Artikelnummer Kunde", PublicEnums.wfEnumAligns.taLeft, "", clsRptHeader.enRptHeaderStatus.rhDisabled);
-			oReturnValue.gAddItem("80", "Artikel-Seriennummer Kunde", PublicEnums.wfEnumAligns.taLeft, "", clsRptHeader.enRptHeaderStatus.rhDisabled);
-			oReturnValue.gAddItem("80", "Artikelbezeichnung Kunde", PublicEnums.wfEnumAligns.taLeft, "", clsRptHeader.enRptHeaderStatus.rhDisabled);
-			oReturnValue.gAddItem("80", "Artikelbezeichnung Zusatz Kunde", PublicEnums.wfEnumAligns.taLeft, "", clsRptHeader.enRptHeaderStatus.rhDisabled);
-			oReturnValue.gAddItem("80", "Status", PublicEnums.wfEnumAligns.taLeft, "", clsRptHeader.enRptHeaderStatus.rhDisabled);
-			oReturnValue.gAddItem("80", "Kaufdatum", PublicEnums.wfEnumAligns.taLeft, "", clsRptHeader.enRptHeaderStatus.rhDisabled);
-			oReturnValue.gAddItem("80", "Wartungsvertrag", PublicEnums.wfEnumAligns.taLeft, "", clsRptHeader.enRptHeaderStatus.rhDisabled);
-			oReturnValue.gAddItem("80", "Garantie", PublicEnums.wfEnumAligns.taLeft, "", clsRptHeader.enRptHeaderStatus.rhDisabled);
-			oReturnValue.gAddItem("80", "Garantiezeit in Monaten", PublicEnums.wfEnumAligns.taLeft, "", clsRptHeader.enRptHeaderStatus.rhDisabled);
+			oReturnValue.gAddItem("80", "Lieferant", PublicEnums.wfEnumAligns.taLeft, "", (int)PublicEnums.wfEnumStyles.wfStyleOptional);
+			oReturnValue.gAddItem("80", "Standortadresse", PublicEnums.wfEnumAligns.taLeft, "", (int)PublicEnums.wfEnumStyles.wfStyleOptional);
+			oReturnValue.gAddItem("80", "Projekt", PublicEnums.wfEnumAligns.taLeft, "", (int)PublicEnums.wfEnumStyles.wfStyleOptional);
+			oReturnValue.gAddItem("80", "Artikelnummer Kunde", PublicEnums.wfEnumAligns.taLeft, "", (int)PublicEnums.wfEnumStyles.wfStyleOptional);
+			oReturnValue.gAddItem("80", "Artikel-Seriennummer Kunde", PublicEnums.wfEnumAligns.taLeft, "", (int)PublicEnums.wfEnumStyles.wfStyleOptional);
+			oReturnValue.gAddItem("80", "Artikelbezeichnung Kunde", PublicEnums.wfEnumAligns.taLeft, "", (int)PublicEnums.wfEnumStyles.wfStyleOptional);
+			oReturnValue.gAddItem("80", "Artikelbezeichnung Zusatz Kunde", PublicEnums.wfEnumAligns.taLeft, "", (int)PublicEnums.wfEnumStyles.wfStyleOptional);
+			oReturnValue.gAddItem("80", "Status", PublicEnums.wfEnumAligns.taLeft, "", (int)PublicEnums.wfEnumStyles.wfStyleOptional);
+			oReturnValue.gAddItem("80", "Kaufdatum", PublicEnums.wfEnumAligns.taLeft, "", (int)PublicEnums.wfEnumStyles.wfStyleOptional);
+			oReturnValue.gAddItem("80", "Wartungsvertrag", PublicEnums.wfEnumAligns.taLeft, "", (int)PublicEnums.wfEnumStyles.wfStyleOptional);
+			oReturnValue.gAddItem("80", "Garantie", PublicEnums.wfEnumAligns.taLeft, "", (int)PublicEnums.wfEnumStyles.wfStyleOptional);
+			oReturnValue.gAddItem("80", "Garantiezeit in Monaten", PublicEnums.wfEnumAligns.taLeft, "", (int)PublicEnums.wfEnumStyles.wfStyleOptional);
 
-            oReturnValue.gAddItem("120", "Vertreter", PublicEnums.wfEnumAligns.taLeft, "", clsRptHeader.enRptHeaderStatus.rhDisabled);
+            oReturnValue.gAddItem("120", "Vertreter", PublicEnums.wfEnumAligns.taLeft, "", (int)PublicEnums.wfEnumStyles.wfStyleOptional);
 
             // Entity 13100 matches the av13100 join and the attribute filter, and each attribute
             // column added here lines up with a field appended to the body query.
@@ -96,7 +96,7 @@ namespace dorrador.BusinessTasks.CRM.Devices
 			string sClause = null;
 			Recordset oReturnValue = null;
 			
-			int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.pgPreview);
+			int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			sFields = msGetSqlColumns(oClientInfo, sParams, enQueryType.Body) + this.sAttrFields;
 			sTables = msGetSqlTable(oClientInfo, sParams, enQueryType.Body) + this.sAttrTables;
@@ -116,7 +116,7 @@ namespace dorrador.BusinessTasks.CRM.Devices
 
 		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
-			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.rsGroupValue)
+			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
 				string oReturnValue = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
 				return oReturnValue;

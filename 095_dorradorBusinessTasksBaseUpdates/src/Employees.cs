@@ -5,6 +5,7 @@ using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 using dorrador.Sys.Xml;
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Base.Updates.Addresses
 {

@@ -57,17 +57,15 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             oRptHeader.gAddItem("70", "Nummer");
             oRptHeader.gAddItem("70", "Artikelnr");
             oRptHeader.gAddItem("100", "Kurzbezeichnung");
-            // Name1, Name2 and Memo are created with the e_fSpace property, unlike the other
-            // columns.
-            oRptHeader.gAddItem("70", "Name1", default(wfIRptInterface.PublicEnums.wfEnumAligns), "", (int)wfIRptInterface.PublicEnums.wfEnumRptHeaderProps.e_fSpace);
-            oRptHeader.gAddItem("70", "Name2", default(wfIRptInterface.PublicEnums.wfEnumAligns), "", (int)wfIRptInterface.PublicEnums.wfEnumRptHeaderProps.e_fSpace);
+            oRptHeader.gAddItem("70", "Name1", default(wfIRptInterface.PublicEnums.wfEnumAligns), "", 0);
+            oRptHeader.gAddItem("70", "Name2", default(wfIRptInterface.PublicEnums.wfEnumAligns), "", 0);
             oRptHeader.gAddItem("70", "Variante");
             oRptHeader.gAddItem("70", "Datum");
             oRptHeader.gAddItem("70", "Menge");
             oRptHeader.gAddItem("70", "ME");
             oRptHeader.gAddItem("100", "Erstellt");
             oRptHeader.gAddItem("70", "Disponiert");
-            oRptHeader.gAddItem("100", "Memo", default(wfIRptInterface.PublicEnums.wfEnumAligns), "", (int)wfIRptInterface.PublicEnums.wfEnumRptHeaderProps.e_fSpace);
+            oRptHeader.gAddItem("100", "Memo", default(wfIRptInterface.PublicEnums.wfEnumAligns), "", 0);
 
             oRptHeader.gbTranslateDescriptions(oClientInfo);
             return oRptHeader;

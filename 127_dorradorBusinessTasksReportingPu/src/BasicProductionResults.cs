@@ -96,12 +96,12 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             oRetVal.gAddItem("70", "Bestandteil");
             oRetVal.gAddItem("100", "Kurzbezeichnung");
             oRetVal.gAddItem("70", "Ausprägung");
-            oRetVal.gAddItem("70", "Menge", wfEnumAligns.wfAlignNone, "", wfEnumHReportCols.wfhrcShowSumTable);
+            oRetVal.gAddItem("70", "Menge", wfEnumAligns.wfAlignNone, "", 0);
             oRetVal.gAddItem("70", "ME");
             oRetVal.gAddItem("70", "Lagerort");
-            oRetVal.gAddItem("180", "Lagerbestände", wfEnumAligns.wfAlignNone, "", wfEnumHReportCols.wfhrcShowGroupTable);
-            oRetVal.gAddItem("180", "Memotext", wfEnumAligns.wfAlignNone, "", wfEnumHReportCols.wfhrcShowGroupTable);
-            oRetVal.gAddItem("180", "Langtext", wfEnumAligns.wfAlignNone, "", wfEnumHReportCols.wfhrcShowGroupTable);
+            oRetVal.gAddItem("180", "Lagerbestände", wfEnumAligns.wfAlignNone, "", (int)wfEnumStyles.wfStyleOptional);
+            oRetVal.gAddItem("180", "Memotext", wfEnumAligns.wfAlignNone, "", (int)wfEnumStyles.wfStyleOptional);
+            oRetVal.gAddItem("180", "Langtext", wfEnumAligns.wfAlignNone, "", (int)wfEnumStyles.wfStyleOptional);
 
             DynamicObject oParams = new DynamicObject();
             oParams.set_Prop("Params", sParams);

@@ -178,7 +178,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
                 while (!(i > j)) 
                 {
                     //Numerische Daten in Textfelder schreiben
-                    if (rsSource.get_Fields(i).Type == DataTypeFunctions.wfEnumDataTypes.rdtCURRENCY)
+                    if (rsSource.get_Fields(i).Type == DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber)
                     {
                         rsRetVal.get_Fields(i).Value = DataTypeFunctions.gsFormatNumber(rsSource.get_Fields(i).cValue, 2);
                     }

@@ -14,6 +14,13 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
     /// </summary>
     public class GeneratedOrders: wfIRptInterface.IRptInterface
     {
+        private static PurchaseOrder moLoadOrderHeader(ClientInfo oClientInfo, int lOrderID)
+        {
+            PurchaseOrder oOrder = new PurchaseOrder();
+            oOrder.gbLoad(oClientInfo, lOrderID, true);
+            return oOrder;
+        }
+
         public string gsGetRptCaption(ClientInfo oClientInfo, string sParams) 
         {
             string sRetVal;
@@ -54,7 +61,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
                         decimal remainingAmount;
                         remainingAmount = default;
                         string minOrderText = "";
-                        if (PurchaseOrderTools.gbCheckSupplierMinOrderValue(oClientInfo, lBatch, ref remainingAmount, ref minOrderText) == false)
+                        if (PurchaseOrderMethods.gbCheckSupplierMinOrderValue(oClientInfo, moLoadOrderHeader(oClientInfo, lBatch), ref remainingAmount, ref minOrderText) == false)
                             sRetVal = sRetVal + " " + Dictionary.gsTranslate(oClientInfo, "Der Mindestbestellwert des Lieferanten wurde nicht erreicht.");
                     }
                 }
@@ -227,7 +234,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
                     decimal remainingAmount;
                     remainingAmount = default;
                     string minOrderText = "";
-                    if (PurchaseOrderTools.gbCheckSupplierMinOrderValue (oClientInfo, rsRetVal.get_Item("EntityPurchaseOrders").lValue, ref remainingAmount, ref minOrderText) == false)
+                    if (PurchaseOrderMethods.gbCheckSupplierMinOrderValue(oClientInfo, moLoadOrderHeader(oClientInfo, rsRetVal.get_Item("EntityPurchaseOrders").lValue), ref remainingAmount, ref minOrderText) == false)
                         rsRetVal.get_Item("Matchcode").Value = rsRetVal.get_Item("Matchcode").sValue + " - "+ Dictionary.gsTranslate(oClientInfo, "Der Mindestbestellwert des Lieferanten wurde nicht erreicht.");
 				}
 

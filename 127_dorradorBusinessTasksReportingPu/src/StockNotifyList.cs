@@ -47,8 +47,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             oRetVal.gAddItem("50", "Artikelnr.");
             oRetVal.gAddItem("*", "Kurzbez.");
 
-            oRetVal.gAddItem("150", "Bezeichnung", wfEnumAligns.wfAlignNone, "", wfEnumHReportCols.wfhrcShowGroupTable);
-            oRetVal.gAddItem("150", "Bezeichnung (Zusatz)", wfEnumAligns.wfAlignNone, "", wfEnumHReportCols.wfhrcShowGroupTable);
+            oRetVal.gAddItem("150", "Bezeichnung", wfEnumAligns.wfAlignNone, "", (int)wfEnumStyles.wfStyleOptional);
+            oRetVal.gAddItem("150", "Bezeichnung (Zusatz)", wfEnumAligns.wfAlignNone, "", (int)wfEnumStyles.wfStyleOptional);
             oRetVal.gAddItem("150", "Variante", wfEnumAligns.wfAlignNone, "");
 
             oRetVal.gAddItem("60", "Meldebestand", wfEnumAligns.wfAlignRight);
@@ -61,10 +61,10 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             }
 
             oRetVal.gAddItem("100", "Gesamtbestand", wfEnumAligns.wfAlignRight);
-            oRetVal.gAddItem("100", "Maximalbestand", wfEnumAligns.wfAlignRight, "", wfEnumHReportCols.wfhrcShowGroupTable);
+            oRetVal.gAddItem("100", "Maximalbestand", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleOptional);
 
             oRetVal.gAddItem("40", "ME");
-            oRetVal.gAddItem("90", "Hst.-ArtikelNr.", wfEnumAligns.wfAlignNone, "", wfEnumHReportCols.wfhrcShowGroupTable);
+            oRetVal.gAddItem("90", "Hst.-ArtikelNr.", wfEnumAligns.wfAlignNone, "", (int)wfEnumStyles.wfStyleOptional);
 
             oRetVal.gbTranslateDescriptions(oClientInfo, "");
 

@@ -45,7 +45,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
             oHeader.gAddItem("40", "ME");
 
             oHeader.gAddItem("150", "Charge");
-            oHeader.gAddItem("150", "Variante", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumGroupingDeactivation.enumNoTotals);
+            oHeader.gAddItem("150", "Variante", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", 0);
 
             oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 

@@ -61,12 +61,12 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
             oHeader.gAddItem("70", "Datum");
             oHeader.gAddItem("70", "Belegart");
             oHeader.gAddItem("70", "Belegnr.");
-            oHeader.gAddItem("70", "Ihr Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, null, (int)wfIRptInterface.PublicEnums.wfEnumGroupingDeactivation.enumNoTotals);
+            oHeader.gAddItem("70", "Ihr Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, null, 0);
             if (Sys.Permissions.Editions.gbCheckUserEditions(oClientInfo, "WWS"))
                 oHeader.gAddItem("70", "Projektnr.");
             oHeader.gAddItem("70", "Lieferantennr.");
             oHeader.gAddItem("*", "Kurzbezeichnung");
-            oHeader.gAddItem("250", "Pos-Name1", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumGroupingDeactivation.enumNoTotals);
+            oHeader.gAddItem("250", "Pos-Name1", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", 0);
             oHeader.gAddItem("50", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.enumRight);
             oHeader.gAddItem("50", "Einheit");
             oHeader.gAddItem("50", "Einzelpreis", wfIRptInterface.PublicEnums.wfEnumAligns.enumRight);
@@ -75,13 +75,13 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
             oHeader.gAddItem("20", "Preis", wfIRptInterface.PublicEnums.wfEnumAligns.enumRight);
             oHeader.gAddItem("50", "Rabatt", wfIRptInterface.PublicEnums.wfEnumAligns.enumRight);
             oHeader.gAddItem("50", "<NOBR>Wert(intern)</NOBR>", wfIRptInterface.PublicEnums.wfEnumAligns.enumRight);
-            oHeader.gAddItem("90", "Lieferbedingung", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumGroupingDeactivation.enumNoTotals);
-            oHeader.gAddItem("90", "Lieferantenadresse Land", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumGroupingDeactivation.enumNoTotals);
-            oHeader.gAddItem("90", "Lieferantenadresse PLZ", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumGroupingDeactivation.enumNoTotals);
-            oHeader.gAddItem("90", "Lieferantenadresse Ort", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumGroupingDeactivation.enumNoTotals);
-            oHeader.gAddItem("90", "Lieferadresse Land", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumGroupingDeactivation.enumNoTotals);
-            oHeader.gAddItem("90", "Lieferadresse PLZ", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumGroupingDeactivation.enumNoTotals);
-            oHeader.gAddItem("90", "Lieferadresse Ort", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", (int)wfIRptInterface.PublicEnums.wfEnumGroupingDeactivation.enumNoTotals);
+            oHeader.gAddItem("90", "Lieferbedingung", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", 0);
+            oHeader.gAddItem("90", "Lieferantenadresse Land", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", 0);
+            oHeader.gAddItem("90", "Lieferantenadresse PLZ", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", 0);
+            oHeader.gAddItem("90", "Lieferantenadresse Ort", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", 0);
+            oHeader.gAddItem("90", "Lieferadresse Land", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", 0);
+            oHeader.gAddItem("90", "Lieferadresse PLZ", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", 0);
+            oHeader.gAddItem("90", "Lieferadresse Ort", wfIRptInterface.PublicEnums.wfEnumAligns.enumLeft, "", 0);
 
             oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 

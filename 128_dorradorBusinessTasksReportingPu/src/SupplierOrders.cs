@@ -65,7 +65,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
             oHeader.gAddItem("100", "Wert intern (" + Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")", wfIRptInterface.PublicEnums.wfEnumAligns.tqRight);
             // "Ihr Beleg" is marked as not to be translated, so translating the descriptions
             // leaves it as is.
-            oHeader.gAddItem("100", "Ihr Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.tqRight, "", wfIRptInterface.PublicEnums.wfEnumRptHeaderItemProperty.tqfNoTranslation);
+            oHeader.gAddItem("100", "Ihr Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.tqRight, "", 0);
 
             oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 

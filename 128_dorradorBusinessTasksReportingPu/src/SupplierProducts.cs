@@ -146,7 +146,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
 				sSql +=" ,sop.OrderPosID AS HiddenOrderPosID, (SELECT TOP 1 VariantID FROM tdPurchaseOrderPosVariants sopv WITH (NOLOCK) WHERE sopv.OrderPosID=sop.OrderPosID) AS HiddenHasVariants";
 			}
 
-            rsResult = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage: lPage, lPageSize: lPageSize, sSql: sSql, sFromClause: sClause, sWhereClause: msGetClause(oClientInfo, sParams), sOrderClause: sOrder);
+            rsResult = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSql, sClause, msGetClause(oClientInfo, sParams), "", sOrder);
 
 			if (bShowVariants) // Varianten durch Aufruf ermitteln
 			{
@@ -187,7 +187,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
                 "   INNER JOIN tdStatPurchaseOrderPosHistory AS hp WITH (NOLOCK) ON h.OrderID = hp.OrderID " +
                 "  INNER JOIN tdProducts AS p WITH (NOLOCK) ON hp.ProductID = p.ProductID " +
                 "  INNER JOIN tdPurchaseOrderTypes AS t WITH (NOLOCK) ON h.OrderType = t.OrderType";
-            var lEntityCount = DataMethods.glGetDBCount(oClientInfo, sClause: sSql, sWhereClause: msGetClause(oClientInfo, sParams));
+            var lEntityCount = DataMethods.glGetDBCount(oClientInfo, sSql, msGetClause(oClientInfo, sParams));
             if (lEntityCount > 0)
                 return (lEntityCount - 1) / lPageSize + 1;
             else

@@ -66,7 +66,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             oRptHeader.gAddItem( "50", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
             oRptHeader.gAddItem( "50", "Lieferantennr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
             oRptHeader.gAddItem( "*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
-            oRptHeader.gAddItem( "30", "Umsatzsteuer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", clsRptHeader.enmColumnsFlags.nrcfIsGroupColumn);
+            oRptHeader.gAddItem( "30", "Umsatzsteuer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
             oRptHeader.gAddItem( "30", "WKZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft);
             oRptHeader.gAddItem( "50", "Netto", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             oRptHeader.gAddItem( "50", "Steuer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
@@ -75,8 +75,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             oRptHeader.gAddItem( "50", "Netto Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             oRptHeader.gAddItem( "50", "Steuer Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             oRptHeader.gAddItem( "50", "Brutto Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-            oRptHeader.gAddItem( "50", "Fälligkeit", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", clsRptHeader.enmColumnsFlags.nrcfGroupColumnNoDisplay);
-            oRptHeader.gAddItem( "50", "Betreff", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", clsRptHeader.enmColumnsFlags.nrcfGroupColumnNoDisplay);
+            oRptHeader.gAddItem( "50", "Fälligkeit", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden);
+            oRptHeader.gAddItem( "50", "Betreff", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden);
             ReportingTools.gAddAttributeColumns(oClientInfo, 4000, oRptHeader, true, "tdPurchaseOrders.OrderID", ref sAttrFieldsPurchaseOrders, ref sAttrTablesPurchaseOrders);
             oRptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
             return oRptHeader;

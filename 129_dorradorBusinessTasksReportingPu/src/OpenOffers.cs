@@ -94,23 +94,23 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             {
                 case "1":
                     oRptHeader.gAddItem("50", "Belegnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", 2);
-                    oRptHeader.gAddItem("120", "Ihr Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("120", "Betreff", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
+                    oRptHeader.gAddItem("120", "Ihr Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("120", "Betreff", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
                     oRptHeader.gAddItem("50", "Projektnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
                     oRptHeader.gAddItem("50", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
                     oRptHeader.gAddItem("50", "Lieferantennr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
                     oRptHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
-                    oRptHeader.gAddItem("50", "Datum der Terminbestätigung", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
+                    oRptHeader.gAddItem("50", "Datum der Terminbestätigung", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
                     oRptHeader.gAddItem("50", "Lieferdatum", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
                     oRptHeader.gAddItem("50", "Vertreternr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
                     oRptHeader.gAddItem("30", "WKZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
                     oRptHeader.gAddItem("50", "Belegbetrag", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignRight);
                     oRptHeader.gAddItem("30", "WKZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignRight);
                     oRptHeader.gAddItem("50", "Offen", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignRight);
-                    oRptHeader.gAddItem("120", "Bearbeiter", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("100", "Status", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("250", "Beleg-Memotext", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("250", "Referenz", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
+                    oRptHeader.gAddItem("120", "Bearbeiter", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("100", "Status", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("250", "Beleg-Memotext", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("250", "Referenz", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
                     wfIRptInterface.ReportingTools.gAddAttributeColumns(oClientInfo, 4000, oRptHeader, true, "tdPurchaseOrders.OrderID", ref sAttrFieldsPurchaseOrders, ref sAttrTablesPurchaseOrders, ref sAttrFieldsPurchaseOrdersGroup);
                     break;
                 case "2":
@@ -120,21 +120,21 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                         oRptHeader.gAddItem("50", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
                         oRptHeader.gAddItem("50", "Lieferant", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
                         oRptHeader.gAddItem("150", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
-                        oRptHeader.gAddItem("120", "Bearbeiter", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
+                        oRptHeader.gAddItem("120", "Bearbeiter", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
                     }
                     oRptHeader.gAddItem("50", "Artikelnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
                     oRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
-                    oRptHeader.gAddItem("150", "Bezeichnung (Zusatz)", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("250", "Art. Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("250", "Art. Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("250", "Art. Bezeichnung (Zusatz)", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("100", "Hst.-Nr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("250", "Hauptvarianten", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
+                    oRptHeader.gAddItem("150", "Bezeichnung (Zusatz)", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("250", "Art. Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("250", "Art. Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("250", "Art. Bezeichnung (Zusatz)", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("100", "Hst.-Nr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("250", "Hauptvarianten", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
                     oRptHeader.gAddItem("50", "Lieferdatum", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
-                    oRptHeader.gAddItem("60", "Ld. best.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignCenter, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("60", "Wunschtermin", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("85", "Anz. Terminv.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignRight, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("150", "Bestätigungstext", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
+                    oRptHeader.gAddItem("60", "Ld. best.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignCenter, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("60", "Wunschtermin", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("85", "Anz. Terminv.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignRight, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("150", "Bestätigungstext", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
                     oRptHeader.gAddItem("50", "Vertreternr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
                     oRptHeader.gAddItem("30", "ME", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft);
                     oRptHeader.gAddItem("50", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignRight);
@@ -147,13 +147,13 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                     oRptHeader.gAddItem("50", "Gesamtpreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignRight);
                     oRptHeader.gAddItem("30", "WKZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignRight);
                     oRptHeader.gAddItem("50", "Offen", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignRight);
-                    oRptHeader.gAddItem("80", "KSt.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("80", "KTr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("80", "Sachkonto", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("120", "Beleg-ZKD", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("100", "Bestellnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("50", "Posnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
-                    oRptHeader.gAddItem("150", "Lagerort", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumAttributes.wfRptiAttributeInvisible));
+                    oRptHeader.gAddItem("80", "KSt.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("80", "KTr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("80", "Sachkonto", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("120", "Beleg-ZKD", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("100", "Bestellnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("50", "Posnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
+                    oRptHeader.gAddItem("150", "Lagerort", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptiAlignLeft, "", (int) (wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden));
                     break;
             }
 

@@ -279,7 +279,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 				}
 				else
 				{
-					sTmp = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sPom.gs2Sql(), "", DataSources.wfeGetExisting);
+					sTmp = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sPom.gs2Sql(), "", DataSources.wfDataSourceData);
 					if (sTmp.bIsNotNullOrEmpty())
 					{
 						msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrders.SupplierGroup IN (" + "SELECT SupplierGroupName FROM tdSupplierGroups " + "WHERE SupplierGroupTree LIKE " + (sTmp + "%").gs2Sql() + ")");
@@ -304,7 +304,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 					}
 					else
 					{
-						sTmp = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sPom.gs2Sql(), "", DataSources.wfeGetExisting);
+						sTmp = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sPom.gs2Sql(), "", DataSources.wfDataSourceData);
 						if (sTmp.bIsNotNullOrEmpty())
 						{
 							msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrderPos.ProductGroup IN (" + "SELECT ProductGroupName FROM tdProductGroups " + "WHERE ProductGroupTree LIKE " + (sTmp + "%").gs2Sql() + ")");

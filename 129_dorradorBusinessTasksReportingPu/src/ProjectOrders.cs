@@ -38,7 +38,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                     // The leading marker precedes the translated text. It is left untranslated.
                     sRptInfoString = "$EntityProjects$";
 
-                    sRptInfoString += " " + Dictionary.gsTranslate(oClientInfo, "Projekt:") + " " + Entities.gsGetEntityDesc(oClientInfo, "Projects", lProjectID, wfEnumEntityDescType.wfEnumEntityDescript);
+                    sRptInfoString += " " + Dictionary.gsTranslate(oClientInfo, "Projekt:") + " " + Entities.gsGetEntityDesc(oClientInfo, "Projects", lProjectID, wfEnumEntityDescType.wfEnumEntityDescDefault);
 
                     if (!DataTypeFunctions.IsDBNull(rsHelp.get_Fields("ProjectManager").Value))
                         sRptInfoString += ", " + Dictionary.gsTranslate(oClientInfo, "Verantwortlich:") + " " + User.gsGetUserDesc(oClientInfo, rsHelp.get_Fields("ProjectManager").sValue);
