@@ -964,8 +964,8 @@ CREATE TABLE IF NOT EXISTS tsTextEditorTemplates (TemplateName varchar(100) PRIM
 INSERT INTO tsTextEditorTemplates (TemplateName, TemplateXML) VALUES ('ALL', '<Template><wfDialogRow><wfDialogCol><TYPE>Bold</TYPE></wfDialogCol>'
   || '<wfDialogCol><TYPE>Italic</TYPE></wfDialogCol><wfDialogCol><TYPE>Undo</TYPE></wfDialogCol></wfDialogRow></Template>') ON CONFLICT DO NOTHING;
 ALTER TABLE tsUserGroups ADD COLUMN IF NOT EXISTS UserGroupDesc varchar(255), ADD COLUMN IF NOT EXISTS ListViewSettingUser varchar(50);
-INSERT INTO tsUserGroups (UserGroupInitials, UserGroupName, UserGroupDesc) VALUES ('WPG', 'Workplace', 'Workplace') ON CONFLICT DO NOTHING;
-INSERT INTO tsUserGroupMembers (UserGroup, MemberName, MemberType) VALUES ('WPG', 'EMP', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tsUserGroups (UserGroupInitials, UserGroupName, UserGroupDesc) VALUES ('WO001', 'Workplace', 'Workplace') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserGroupMembers (UserGroup, MemberName, MemberType) VALUES ('WO001', 'EMP', 0) ON CONFLICT DO NOTHING;
 INSERT INTO tsDatabaseUsers (UserInitials, UserName) VALUES ('ADM', 'Administrator'), ('EMP', 'Employee') ON CONFLICT DO NOTHING;
 INSERT INTO tsDataCombo (DataComboName, SourceQuery) VALUES
   ('AspToolsUsers', 'SELECT UserInitials, UserName FROM tsUsers WHERE UserInitials IN (''ADM'',''EMP'') ORDER BY UserName') ON CONFLICT DO NOTHING;
@@ -2430,3 +2430,19 @@ ALTER TABLE tdPurchaseOrders ADD COLUMN IF NOT EXISTS OrderState integer NOT NUL
 INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Matchcode, CurrUnit, OrderSum, OrderSumGross, OrderState) VALUES
   (12701, 'B-12701', 1, 9662, '70002', 'Kleinlieferant', 'EUR', 200, 238, 0) ON CONFLICT DO NOTHING;
 INSERT INTO tdPurchaseProposalOrders (BatchID, OrderID, CreationDate, UserName, OrderBatchID) VALUES (9671, 12701, '2026-03-02', 'ADM', 12701);
+-- ---------------------------------------------------------------------------------------------
+-- QuickWins: 034 CRM.Devices (a new purchase order sets the supplier of its device), 095
+-- Employees (the save keeps the employee's resource time model), 099 MailTemplates (texts per
+-- language)
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdDevices (DeviceID integer PRIMARY KEY, SupplierID integer NOT NULL DEFAULT 0);
+INSERT INTO tdDevices (DeviceID, SupplierID) VALUES (93401, 0), (93402, 9661) ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdResources (ResourceID integer PRIMARY KEY);
+ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS TimeModelID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS EntityName varchar(50),
+  ADD COLUMN IF NOT EXISTS EntityID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdEmployees ADD COLUMN IF NOT EXISTS EmployeeNumber varchar(50), ADD COLUMN IF NOT EXISTS EmployeeTimeModelID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+INSERT INTO tdEmployees (EmployeeID, AddressID, EmployeeNumber) VALUES (9341, 9770, '041') ON CONFLICT DO NOTHING;
+INSERT INTO tdResources (ResourceID, TimeModelID, EntityName, EntityID) VALUES (9341, 1, 'Employees', 9341) ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdMailTemplateTexts (MailTemplateID integer, TemplateLanguage varchar(10), MailTemplateSubject varchar(255),
+  TemplateText text);

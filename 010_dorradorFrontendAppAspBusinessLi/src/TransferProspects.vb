@@ -15,7 +15,7 @@ Imports dorrador.Sys.Email
 Public Class TransferProspects
     Implements dorrador.Sys.Main.ISysEvents2
 
-    Public Sub OnAfter(ByVal oClientInfo As dorrador.Sys.Data.ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef bError As Boolean, ByRef sMsg As String) Implements ISysEvents.OnAfter
+    Public Sub OnAfter(ByVal oClientInfo As dorrador.Sys.Data.ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef bError As Boolean, ByRef sMsg As String) Implements ISysEvents2.OnAfter
 
     End Sub
 
@@ -23,7 +23,7 @@ Public Class TransferProspects
     ''' The result is reported only through sMsg: "OK" or an error text. bCancel is never set,
     ''' so the event is not cancelled on failure.
     ''' </summary>
-    Public Sub OnBefore(ByVal oClientInfo As dorrador.Sys.Data.ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef bCancel As Boolean, ByRef sMsg As String) Implements ISysEvents.OnBefore
+    Public Sub OnBefore(ByVal oClientInfo As dorrador.Sys.Data.ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef bCancel As Boolean, ByRef sMsg As String) Implements ISysEvents2.OnBefore
         Dim oDyn As DynamicObject
         Dim sXML, sProspectNumber, sCallerNumber As String
 
@@ -42,7 +42,7 @@ Public Class TransferProspects
 
     End Sub
 
-    Public Sub OnInfo(ByVal oClientInfo As dorrador.Sys.Data.ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef sMsg As String) Implements ISysEvents.OnInfo
+    Public Sub OnInfo(ByVal oClientInfo As dorrador.Sys.Data.ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef sMsg As String) Implements ISysEvents2.OnInfo
 
     End Sub
 

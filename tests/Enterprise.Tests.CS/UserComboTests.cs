@@ -37,7 +37,7 @@ public class UserComboTests
         Assert.True(AspCombo.gbGetUserComboValues(oClientInfo, "UserCombos.UserAndGroups", "", ref sDescriptions, ref sValues));
         Assert.Contains("Administrator", sDescriptions.Split(';'));
         Assert.Contains("Gr.: Workplace", sDescriptions.Split(';'));
-        Assert.Contains("WPG", sValues.Split(';'));
+        Assert.Contains("WO001", sValues.Split(';'));
         Assert.Equal(sDescriptions.Split(';').Length, sValues.Split(';').Length);
         // A combo without a row is refused.
         Assert.False(AspCombo.gbGetUserComboValues(oClientInfo, "NoSuchCombo", "", ref sDescriptions, ref sValues));

@@ -147,7 +147,7 @@ Public Class AspToolsTests
             DataMethods2.glDBDelete(oClientInfo, "tdWorkplaceUserSettings", "PageName='" & sPage & "'")
         Next
         Assert.True(AspWorkplace.gbAddWorkplacePage(oClientInfo, "AspToolsTestGroupPage", "Gruppe", 7, True, 0, ""))
-        Assert.True(AspWorkplace.gbAddWorkplacePageUserGroup(oClientInfo, "WPG", "AspToolsTestGroupPage", 1, 0))
+        Assert.True(AspWorkplace.gbAddWorkplacePageUserGroup(oClientInfo, "WO001", "AspToolsTestGroupPage", 1, 0))
         ' Show type 3: the page is there to choose, shown once the user asks for it.
         Assert.True(AspWorkplace.gbAddWorkplacePage(oClientInfo, "AspToolsTestOwnPage", "Eigene", 8, True, 0, ""))
         Assert.True(AspWorkplace.gbAddWorkplacePageUser(oClientInfo, "EMP", "AspToolsTestOwnPage", 0, 3, 2))
