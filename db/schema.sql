@@ -2446,3 +2446,10 @@ INSERT INTO tdEmployees (EmployeeID, AddressID, EmployeeNumber) VALUES (9341, 97
 INSERT INTO tdResources (ResourceID, TimeModelID, EntityName, EntityID) VALUES (9341, 1, 'Employees', 9341) ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdMailTemplateTexts (MailTemplateID integer, TemplateLanguage varchar(10), MailTemplateSubject varchar(255),
   TemplateText text);
+-- QuickWins 010 FrontendApp.AspBusinessLinks: a partner's memo text for one address, saved by the
+-- BusinessLink/SaveAddressMemo handler (ISysEvents).
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS MemoText text;
+INSERT INTO tdAddresses (AddressID, Matchcode) VALUES (9342, 'Memo') ON CONFLICT DO NOTHING;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('BusinessLink', 'SaveAddressMemo', 1, 1, 3, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.SaveAddressMemo')
+ON CONFLICT DO NOTHING;

@@ -25,6 +25,10 @@ Public Class PublicEnums
         DBUseObjects = wfDataSourceData
         wfDataSourceMain = wfDataSourceData
         wfDataSourceDBMain = wfDataSourceDocuments
+        ' The names 010 (AspBusinessLinks) passes the data source under.
+        enDS = wfDataSourceData
+        enTS = wfDataSourceData
+        DBAPPDB = wfDataSourceData
     End Enum
 #End Region
     Enum wfEnumLogEventCategories
@@ -53,6 +57,7 @@ Public Class PublicEnums
         wfErrorTypeError = 1
         wfErrorTypeWarning = 2
         wfErrorTypeDebug = 3
+        enEtError = wfErrorTypeError
     End Enum
 
 #Region "ClientInfo"

@@ -806,7 +806,7 @@ Public Class TransferContracts
         Dim oOP As SalesOrderPos
         Dim lProductID As Integer
         Dim lOrderType As Integer = 13
-        Dim eOpType As Sales.Orders.PublicEnums.wfEnumSalesPosTypes = Sales.Orders.PublicEnums.wfEnumSalesPosTypes.article
+        Dim eOpType As Sales.Orders.PublicEnums.wfEnumSalesPosTypes = Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct
         Dim sWhere As String
         Dim sMsg As String
         Dim sPos As String = ""

@@ -323,7 +323,7 @@ Public Class TransferLeads
                     'Fehler bei Generierung INSERT
                     sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sMsg
                     oClientInfo.LogSysEvent(sMsg)
-                    oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
+                    oClientInfo.oErrors.bAdd(0, sMsg, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
                     Return ""
                 End If
 
@@ -645,7 +645,7 @@ Public Class TransferLeads
                                                                         sInsertFields, sInsertValues, sError) Then
                             'Fehler bei Generierung INSERT
                             sError = Dictionary.gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sError
-                            oClientInfo.oErrors.bAdd(0, sError, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
+                            oClientInfo.oErrors.bAdd(0, sError, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
                             Exit Function
                         End If
 
@@ -772,7 +772,7 @@ Public Class TransferLeads
 
         'Check if de parameters were transferred correctly 
         If Not oXML.loadXML(sXML) Then
-            oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler bei der Parameterübergabe:") & " " & oXML.parseError.reason, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
+            oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Fehler bei der Parameterübergabe:") & " " & oXML.parseError.reason, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
             Return False
         End If
 
@@ -819,7 +819,7 @@ Public Class TransferLeads
                                                                 sInsertFields, sInsertValues, sMsg) Then
                     'Fehler bei Generierung INSERT
                     sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sMsg
-                    oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
+                    oClientInfo.oErrors.bAdd(0, sMsg, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
                     Exit Function
                 End If
 
@@ -904,7 +904,7 @@ Public Class TransferLeads
                 If Not TableDefFunctions.gbBuildUpdateExpression(oClientInfo, sRecord, oNodeLead.xml, oClientInfo.sAppPath & "/ie50/crm/Partner/leads/leadmain/TemplateLeads.xml", sSql, sMsg) Then
                     'Fehler bei Generierung UPDATE
                     sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler bei Generierung UPDATE:") & sMsg
-                    oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
+                    oClientInfo.oErrors.bAdd(0, sMsg, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
                     Exit Function
                 End If
 
@@ -1670,7 +1670,7 @@ Public Class TransferLeads
                                                                 sInsertFields, sInsertValues, sMsg) Then
                     'Fehler bei Generierung INSERT
                     sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sMsg
-                    oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
+                    oClientInfo.oErrors.bAdd(0, sMsg, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
                     Exit Function
                 End If
 
@@ -1792,7 +1792,7 @@ Public Class TransferLeads
 
                 If Not TableDefFunctions.gbBuildUpdateExpression(oClientInfo, sRecord, oNodeOpportunity.xml, oClientInfo.sAppPath & "/ie50/crm/Partner/leads/leadmain/TemplateSalesOpportunities.xml", sSql, sMsg) Then
                     sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler bei Generierung UPDATE:") & sMsg
-                    oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
+                    oClientInfo.oErrors.bAdd(0, sMsg, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
                     Exit Function
                 End If
 
@@ -2036,7 +2036,7 @@ Public Class TransferLeads
                         sInsertFields, sInsertValues, sMsg) Then
                             'Fehler bei Generierung INSERT
                             sMsg = Dictionary.gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sMsg
-                            oClientInfo.oErrors.bAdd(0, sMsg, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
+                            oClientInfo.oErrors.bAdd(0, sMsg, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
                             Exit Function
                         End If
 

@@ -118,7 +118,7 @@ Public Class TransferProducts
                 If Not wfSysMain.TableDefFunctions.gbBuildInsertExpression(oClientInfo, oNodeProduct.xml, oClientInfo.sAppPath & "/ie50/Transfer/products/tableproducts.xml",
                                                                        sSqlFields, sSqlValues, sError) Then
                     sError = wfSysMain.Dictionary.gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sError
-                    oClientInfo.oErrors.bAdd(0, sError, "", wfSysData.wfEnumErrorTypes.wfErrorTypeError)
+                    oClientInfo.oErrors.bAdd(0, sError, "", wfSysData.PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
                     Return False
                 Else
                     If sSqlFields <> "" Then
@@ -153,7 +153,7 @@ Public Class TransferProducts
                 If Not (wfSysMain.TableDefFunctions.gbBuildUpdateExpression(oClientInfo, sXMLIn, oNodeProduct.xml, oClientInfo.sAppPath & "/ie50/Transfer/products/tableproducts.xml",
                                                                         sSql, sError)) Then
                     sError = wfSysMain.Dictionary.gsTranslate(oClientInfo, "Fehler bei Generierung UPDATE:") & sError
-                    oClientInfo.oErrors.bAdd(0, sError, "", wfSysData.wfEnumErrorTypes.wfErrorTypeError)
+                    oClientInfo.oErrors.bAdd(0, sError, "", wfSysData.PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
                     Return False
                 Else
                     ' The change stamp is added only when the generated update has assignments, so
@@ -212,7 +212,7 @@ Public Class TransferProducts
             ' local ID, supplier ID and raw XML. If it fails, the import returns False even though
             ' all data above is already written.
             If wfSysMain.SysEvents.gbRaiseAfterEventObject(oClientInfo, "TransferProduct", "ImportProduct", CStr(lProductID), oDynParams, sError) = False Then
-                oClientInfo.oErrors.bAdd(0, sError, "", wfSysData.wfEnumErrorTypes.wfErrorTypeError)
+                oClientInfo.oErrors.bAdd(0, sError, "", wfSysData.PublicEnums.wfEnumErrorTypes.wfErrorTypeError)
                 oClientInfo.LogSysEvent("After Event TransferProduct-ImportProduct:" & sError)
                 Return False
             End If

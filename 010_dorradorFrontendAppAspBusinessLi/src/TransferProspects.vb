@@ -129,7 +129,7 @@ Public Class TransferProspects
                     ' gbBuildInsertExpression fills the column list in its 4th argument and
                     ' the matching value list in its 5th. The INSERT below relies on both
                     ' lists being in the same order.
-                    If Not gbBuildInsertExpression(oClientInfo, oNodeLead.xml, oClientInfo.sAppPath & "/ie50/crm/Partner/leads/leadmain/TemplateLeads.xml", sInsertSQLLeads, sParamsLeads, sError) Then
+                    If Not TableDefFunctions.gbBuildInsertExpression(oClientInfo, oNodeLead.xml, oClientInfo.sAppPath & "/ie50/crm/Partner/leads/leadmain/TemplateLeads.xml", sInsertSQLLeads, sParamsLeads, sError) Then
                         sError = gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sError
                         oClientInfo.oErrors.bAdd(0, sError, "", enEtError, 0)
                         Exit Function
@@ -398,7 +398,7 @@ Public Class TransferProspects
 
         If gbDBExists(oClientInfo, "ProspectID", "tdProspects", "AddressID=" & lInternalAddressID, enDS) Then
         Else
-            If Not gbBuildInsertExpression(oClientInfo, oNodeProspect.xml, oClientInfo.sAppPath & "/ie50/Transfer/Prospects/tableProspects.xml", sParams, sBody, sError) Then
+            If Not TableDefFunctions.gbBuildInsertExpression(oClientInfo, oNodeProspect.xml, oClientInfo.sAppPath & "/ie50/Transfer/Prospects/tableProspects.xml", sParams, sBody, sError) Then
                 sError = gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sError
                 oClientInfo.LogSysEvent("TransferProspects.CheckProspect:" & sError)
                 Exit Function
@@ -463,7 +463,7 @@ Public Class TransferProspects
         If gbDBExists(oClientInfo, "ProspectID", "tdProspects", "AddressID=" & lInternalAddressID & " AND ProspectERPID=" & gsStr2Sql(lExternalProspectID.ToString), enDS) Then
 
         Else
-            If Not gbBuildInsertExpression(oClientInfo, oNodeProspect.xml, oClientInfo.sAppPath & "/ie50/Transfer/Prospects/tableProspects.xml", sParams, sBody, sError) Then
+            If Not TableDefFunctions.gbBuildInsertExpression(oClientInfo, oNodeProspect.xml, oClientInfo.sAppPath & "/ie50/Transfer/Prospects/tableProspects.xml", sParams, sBody, sError) Then
                 sError = gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sError
                 oClientInfo.LogSysEvent("TransferProspects.CreateProspect:" & sError)
                 Exit Function
@@ -648,7 +648,7 @@ Public Class TransferProspects
                         sContactNumber = sNewNumber & "." & lMaxContactNo
 
                         'parameters and values for INSERT command
-                        If Not gbBuildInsertExpression(oClientInfo, oNodeContact.xml, oClientInfo.sAppPath & "/ie50/crm/Partner/leads/leadmain/TemplateContacts.xml", sInsertSQLContacts, sParamsContacts, sError) Then
+                        If Not TableDefFunctions.gbBuildInsertExpression(oClientInfo, oNodeContact.xml, oClientInfo.sAppPath & "/ie50/crm/Partner/leads/leadmain/TemplateContacts.xml", sInsertSQLContacts, sParamsContacts, sError) Then
                             sError = gsTranslate(oClientInfo, "Fehler bei Generierung INSERT:") & sError
                             oClientInfo.LogSysEvent("TransferProspects.SaveContacts:" & sError)
                             ' Exit Function returns False and skips all remaining contacts.

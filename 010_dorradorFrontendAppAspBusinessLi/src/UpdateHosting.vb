@@ -606,7 +606,7 @@ Public Class UpdateHosting : Implements ISysEvents2
         Dim sQUERY As String
         Dim sResult As String = ""
         Dim lPosTypeID As Integer = 13
-        Dim enPosType As dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes = dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSOENumPosTypeProduct
+        Dim enPosType As dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes = dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct
 
         bCreateContractOrders = False
 
@@ -701,7 +701,7 @@ Public Class UpdateHosting : Implements ISysEvents2
 
             'Einstellen der Menge
             oPos.oMember.Prop("Quantity") = lUSER
-            oPos.oMember.Prop("PosNumber") = gsGetNextPositionNumber(sResult)
+            oPos.oMember.Prop("PosNumber") = SalesOrderTools.gsGetNextPositionNumber(sResult)
 
             bOK = oSO.Positions.bAdd(oPos, -1)
         End If
@@ -737,7 +737,7 @@ Public Class UpdateHosting : Implements ISysEvents2
 
             'Einstellen der Menge
             oPos.oMember.Prop("Quantity") = lTEAM
-            oPos.oMember.Prop("PosNumber") = gsGetNextPositionNumber(sResult)
+            oPos.oMember.Prop("PosNumber") = SalesOrderTools.gsGetNextPositionNumber(sResult)
 
             bOK = oSO.Positions.bAdd(oPos, -1)
         End If
@@ -770,7 +770,7 @@ Public Class UpdateHosting : Implements ISysEvents2
 
             'Einstellen der Menge
             oPos.oMember.Prop("Quantity") = lFABR
-            oPos.oMember.Prop("PosNumber") = gsGetNextPositionNumber(sResult)
+            oPos.oMember.Prop("PosNumber") = SalesOrderTools.gsGetNextPositionNumber(sResult)
 
             bOK = oSO.Positions.bAdd(oPos, -1)
         End If
@@ -803,7 +803,7 @@ Public Class UpdateHosting : Implements ISysEvents2
 
             'Einstellen der Menge
             oPos.oMember.Prop("Quantity") = lBISI
-            oPos.oMember.Prop("PosNumber") = gsGetNextPositionNumber(sResult)
+            oPos.oMember.Prop("PosNumber") = SalesOrderTools.gsGetNextPositionNumber(sResult)
 
             bOK = oSO.Positions.bAdd(oPos, -1)
         End If
