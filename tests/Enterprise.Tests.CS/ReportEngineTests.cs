@@ -77,13 +77,9 @@ public class ReportEngineTests
     {
         var oClientInfo = goSession();
         // The stock rows again, since a stock check elsewhere rebuilds stock from its journal.
-        using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
-        {
-            cnn.Open();
-            DBConnection.GetCommand("DELETE FROM tdStockWarehouses WHERE StockWarehouseID IN (9371,9372); DELETE FROM tdStockMain WHERE StockMainID IN (9371,9372); " +
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdStockWarehouses WHERE StockWarehouseID IN (9371,9372); DELETE FROM tdStockMain WHERE StockMainID IN (9371,9372); " +
                 "INSERT INTO tdStockMain (StockMainID, ProductID, Quantity, Unit) VALUES (9371, 9371, 12, 'Stk'), (9372, 9372, 2, 'Stk'); " +
-                "INSERT INTO tdStockWarehouses (StockWarehouseID, StockMainID, WarehouseID, WarehouseQuantity, WarehouseUnit) VALUES (9371, 9371, 9371, 12, 'Stk'), (9372, 9372, 9371, 2, 'Stk')", cnn).ExecuteNonQuery();
-        }
+                "INSERT INTO tdStockWarehouses (StockWarehouseID, StockMainID, WarehouseID, WarehouseQuantity, WarehouseUnit) VALUES (9371, 9371, 9371, 12, 'Stk'), (9372, 9372, 9371, 2, 'Stk')");
         var oRpt = SmartReportTools.goGenerateReportPageObject(oClientInfo, "RptTargetStocksOpen");
         const string sRange = "<txtProductFromExt>P-9371</txtProductFromExt><txtProductToExt>P-9372</txtProductToExt>";
         var rs = oRpt.grsGetRptBody(oClientInfo, "<DlgParams>" + sRange + "</DlgParams>", 1);
