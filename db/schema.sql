@@ -193,6 +193,14 @@ CREATE TABLE tsSecTaskPermissionUsers (
 
 CREATE TABLE tsUserGroups (UserGroupInitials varchar(50) PRIMARY KEY, UserGroupName varchar(100), InActive smallint NOT NULL DEFAULT 0);
 
+-- 008 the workplace menu tree: one row a menu item; WorkPlace_<ItemID> is its task permission.
+CREATE TABLE tsMenuTree (
+  ItemID varchar(100) PRIMARY KEY, ItemParent varchar(100), ItemIndex integer NOT NULL DEFAULT 0,
+  ItemDescription varchar(255), ItemCommand varchar(500), WindowMode integer NOT NULL DEFAULT 0,
+  IconID integer NOT NULL DEFAULT 0, Edition varchar(100), NotEdition varchar(100),
+  PartnerID varchar(50), ModuleID varchar(50)
+);
+
 CREATE TABLE tsUserGroupMembers (
   UserGroup  varchar(50),
   MemberName varchar(50),

@@ -27,4 +27,36 @@ public class PermissionAdminTests
         Assert.True(ToolFunctions.gbCheckGroupLoop(oClientInfo, sParent, sChild));
         Assert.False(ToolFunctions.gbCheckGroupLoop(oClientInfo, sParent, sOther));
     }
+
+    // A workplace task right granted to a group with its menu children, set to OK and then taken
+    // back: the group's member sees the menu items in the workplace tree only while it stands.
+    [Fact]
+    public void WorkplaceRightOfAGroupShowsItsMenuItemsToTheMember()
+    {
+        ClientInfo oAdmin = goSession();
+        DataMethods2.glDBExecute(oAdmin, "DELETE FROM tsSecTaskPermissionUsers WHERE PermissionName LIKE 'WorkPlace_T8%'");
+        DataMethods2.glDBExecute(oAdmin, "DELETE FROM tsMenuTree WHERE ItemID LIKE 'T8%'");
+        DataMethods2.glDBExecute(oAdmin, "INSERT INTO tsMenuTree (ItemID, ItemParent, ItemIndex, ItemDescription, ItemCommand, WindowMode, NotEdition) VALUES "
+            + "('T8', NULL, 1, 'Verkauf', NULL, 0, '*'), ('T8_A', 'T8', 1, 'Auftrag', 'dlg:Order', 1, '*'), ('T8_B', 'T8', 2, 'Listen', NULL, 0, '*')");
+
+        var oXml = new dorrador.Sys.Xml.XmlDocument();
+        oXml.loadXML("<Call><Params><DlgParams><cboUser>WO001</cboUser><PermissionName>WorkPlace_T8</PermissionName><cboDivision>0</cboDivision></DlgParams></Params></Call>");
+        DataPermissions.gnAddTaskPermUser(oAdmin, oXml);
+        Assert.Equal(3, DataMethods.glGetDBValue(oAdmin, "COUNT(*)", "tsSecTaskPermissionUsers", "UserName='WO001' AND UserType=-1 AND UserRight=0 AND PermissionName LIKE 'WorkPlace_T8%'"));
+        // Granting it again leaves no second row.
+        Assert.Equal(1, DataPermissions.gnAddTaskPermUser(oAdmin, oXml));
+
+        oXml.loadXML("<Call><Params><DlgParams><Right>OK</Right><UserName>WO001</UserName><PermissionName>WorkPlace_T8</PermissionName><DivisionNr>0</DivisionNr></DlgParams></Params></Call>");
+        Assert.True(DataPermissions.gbSaveTaskPermConfig(oAdmin, oXml));
+        Assert.Equal(3, DataMethods.glGetDBValue(oAdmin, "COUNT(*)", "tsSecTaskPermissionUsers", "UserName='WO001' AND UserRight=1 AND PermissionName LIKE 'WorkPlace_T8%'"));
+
+        var oNodes = Workplace.goGetMainTreeNodes(goSession("wf00000000-0000-0000-0000-000000000009"), "T8", "", "");
+        Assert.Equal(2, oNodes.Count());
+        var oOrder = (dorrador.FrontendSystem.AspTools.AspTreeViewNode)oNodes["T8_A"];
+        Assert.Equal("dlg:Order$;$T8_A$;$1", oOrder.sData);
+        Assert.Null(((dorrador.FrontendSystem.AspTools.AspTreeViewNode)oNodes["T8_B"]).sData);
+
+        Assert.True(DataPermissions.gbDelTaskPermUser(oAdmin, "WO001", "WorkPlace_T8", "0"));
+        Assert.Equal(1, DataMethods.glGetDBValue(oAdmin, "COUNT(*)", "tsSecTaskPermissionUsers", "UserName='WO001' AND PermissionName LIKE 'WorkPlace_T8%'"));
+    }
 }

@@ -8,17 +8,17 @@ static class TestSession
 {
     internal const string ClientID = "wf00000000-0000-0000-0000-000000000001";
 
-    internal static ClientInfo goSession()
+    internal static ClientInfo goSession(string sClientID = ClientID)
     {
         using (var cnn = DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))
         {
             cnn.Open();
             var cmd = DBConnection.GetCommand("UPDATE tsClients SET LastAccess=GETDATE() WHERE ClientID=@ClientID", cnn);
             var oParam = DBConnection.GetParameter("@ClientID", SqlDbType.NVarChar, 40);
-            oParam.Value = ClientID;
+            oParam.Value = sClientID;
             cmd.Parameters.Add(oParam);
             cmd.ExecuteNonQuery();
         }
-        return ClientLogin.goGetClientInfo(ClientID, "");
+        return ClientLogin.goGetClientInfo(sClientID, "");
     }
 }
