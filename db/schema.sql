@@ -1459,7 +1459,7 @@ CREATE TABLE IF NOT EXISTS tdStockMovementTypes (MovementID integer PRIMARY KEY,
   AddPosition smallint NOT NULL DEFAULT 0, RemovePosition smallint NOT NULL DEFAULT 0, TransferProduct smallint NOT NULL DEFAULT 0,
   TransferWarehouse smallint NOT NULL DEFAULT 0, AddToNegative smallint NOT NULL DEFAULT 0, RemoveFromNegative smallint NOT NULL DEFAULT 0,
   ChangeEK smallint NOT NULL DEFAULT 0, ChangeManufacturing smallint NOT NULL DEFAULT 0, MovementExclusion varchar(255),
-  TransferWarehouseDevice smallint NOT NULL DEFAULT 0, WithSubWarehouses integer NOT NULL DEFAULT 0);
+  TransferWarehouseDevice smallint NOT NULL DEFAULT 0, WithSubWarehouses integer NOT NULL DEFAULT 0, NoEmptySource smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStockWithDrawalTypes (StockWithDrawalID integer PRIMARY KEY, StockWithDrawalDesc varchar(100),
   StockWithDrawalFunction varchar(255), WithSubWarehouses integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStockMain (StockMainID integer PRIMARY KEY, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
@@ -1478,7 +1478,7 @@ CREATE TABLE IF NOT EXISTS tdStockErr (ProductID integer, Value1 numeric(19,4), 
 CREATE TABLE IF NOT EXISTS tdStockSessionPos (PosID integer PRIMARY KEY, SessionID integer, PosState integer NOT NULL DEFAULT 0,
   MovementType integer, ProductID integer, SourceWarehouseID integer NOT NULL DEFAULT 0, TargetWarehouseID integer NOT NULL DEFAULT 0,
   Quantity numeric(19,4), Unit varchar(50), Price numeric(19,4) NOT NULL DEFAULT 0, MovementDate timestamp,
-  WarehouseDevice integer NOT NULL DEFAULT 0, ReservationPosID integer NOT NULL DEFAULT 0, ProductInfo text);
+  WarehouseDevice integer NOT NULL DEFAULT 0, ReservationPosID integer NOT NULL DEFAULT 0, ProductInfo text, ErrorText varchar(500));
 INSERT INTO tdWarehouseTypes (WarehouseTypeID, WarehouseTypeDesc) VALUES (1, 'Lager');
 INSERT INTO tdStockMovementTypes (MovementID, MovementDesc, AddPosition, RemovePosition, MovementExclusion) VALUES
   (1, 'Wareneingang', -1, 0, 'Stock'), (3, 'Entnahme', 0, -1, 'Stock');

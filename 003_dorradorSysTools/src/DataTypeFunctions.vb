@@ -39,7 +39,7 @@ Public Class DataTypeFunctions
         wfNumeric = wfDataTypeNumber
         wfCStr = wfDataTypeString
         wfCInt = wfDataTypeInt
-        wfCDate = wfDataTypeDate
+        wfCDate = wfDataTypeDateTime
         wfCCur = wfDataTypeNumber
         wfEString = wfDataTypeString
         wfENumber = wfDataTypeInt
@@ -87,6 +87,8 @@ Public Class DataTypeFunctions
     End Enum
     ''' <summary>Nullwert-Konstante für einen Date-Wert</summary>
     Public Const dtNull As Date = Nothing
+    ''' <summary>The value the database stores for a true flag (smallint -1).</summary>
+    Public Const glTrueStateDB As Integer = -1
 
     ''' <summary>Geändert am 20.05.2015 : Exponent-Schreibweise (1E-06) !</summary>
     Public Overloads Shared Function Str(ByVal cValue As Decimal) As String

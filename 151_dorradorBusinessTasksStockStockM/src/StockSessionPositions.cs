@@ -204,7 +204,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 					}
 
 					//Diese POS wurde schon bearbeitet (wurde probegelauft) -> überspringen!
-					if (oItem.oProperties.get_lProp("PosState", 0) == (Int32)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved)
+					if (oItem.oProperties.get_lProp("PosState", 0) == (Int32)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateProcessed)
 					{
 						continue;
 					}
@@ -223,7 +223,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 						if (!oItem.bProcess(oClientInfo, nMode))
 						{
 							oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
-							if (oItem.oProperties.get_lProp("PosState", 0) != (Int32)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved)
+							if (oItem.oProperties.get_lProp("PosState", 0) != (Int32)BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateProcessed)
 							{
 								oItem.SetProcessFlag(oClientInfo, false);
 							}

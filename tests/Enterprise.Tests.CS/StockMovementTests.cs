@@ -209,4 +209,29 @@ public class StockMovementTests
         Assert.Equal(6m, gcStock(oClientInfo, 9521, 9521));
         Assert.True(StockCheck.gbCheckStock(oClientInfo));
     }
+
+    // 151's batch posting: the server process posts each open position of a stock session as a
+    // movement and marks it processed.
+    [Fact]
+    public void StockSessionServerProcessPostsItsOpenPositions()
+    {
+        var oClientInfo = goPrepare(9521);
+        DataMethods2.glDBDelete(oClientInfo, "tdStockSessionPos", "SessionID=9516");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdStockSessionPos (PosID, SessionID, PosState, MovementType, ProductID, TargetWarehouseID, Quantity, Unit, Price, MovementDate) VALUES "
+            + "(95161, 9516, 0, 1, 9521, 9521, 5, 'Stk', 2, CURRENT_DATE), (95162, 9516, 0, 1, 9521, 9521, 3, 'Stk', 2, CURRENT_DATE)");
+        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='ProcessStockSession'");
+
+        int lCount = 0;
+        Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "ProcessStockSession", "9516;0", ref lCount));
+        Assert.Equal(2, lCount);
+        bool bEnd = false;
+        int lItem = 0;
+        while (!bEnd)
+            Assert.True(ServerProcess.gbProcessItems(oClientInfo, "ProcessStockSession", ref bEnd, ref lItem));
+        Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, "ProcessStockSession", false));
+
+        Assert.Equal(8m, gcStock(oClientInfo, 9521, 9521));
+        Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdStockSessionPos", "SessionID=9516 AND PosState=1"));
+        Assert.StartsWith("2 ", ClientValues.gsGetClientValue(oClientInfo, "ProcessStockSessionMsg", ""));
+    }
 }
