@@ -2344,6 +2344,15 @@ CREATE TABLE IF NOT EXISTS tdInventoryPos (PosID integer PRIMARY KEY, InventoryI
 CREATE TABLE IF NOT EXISTS tdInventoryPosVariant (PosID integer, PosVariantID integer, VariantID integer NOT NULL DEFAULT 0, BalanceCount numeric(19,4),
   BalanceSystem numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdInventoryPosSerialNumbers (PosID integer, PosVariantID integer, IdentGroup integer, BalanceCount numeric(19,4));
+ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS Unit integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DeleteUnUsed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsClosed smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CloseUser varchar(50), ADD COLUMN IF NOT EXISTS CloseDate timestamp;
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS StockWithDrawalType integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdStockSessions (SessionID integer PRIMARY KEY, SessionDesc varchar(100), EditDate timestamp, MovementDate timestamp,
+  MovementType integer NOT NULL DEFAULT 0, Processmode integer NOT NULL DEFAULT 0, UserName varchar(50), DivisionNr integer NOT NULL DEFAULT 0, ReadOnly smallint NOT NULL DEFAULT 0);
+ALTER TABLE tdStockSessionPos ADD COLUMN IF NOT EXISTS ReferenceEntity varchar(50), ADD COLUMN IF NOT EXISTS ReferenceInfo varchar(255), ADD COLUMN IF NOT EXISTS EditDate timestamp,
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
+INSERT INTO tdStockMovementTypes (MovementID, MovementDesc, AddPosition, RemovePosition, MovementExclusion) VALUES
+  (10, 'Inventur Zugang', -1, 0, 'Stock'), (11, 'Inventur Abgang', 0, -1, 'Stock') ON CONFLICT DO NOTHING;
 INSERT INTO tdInventory (InventoryID, InventoryDesc) VALUES (9490, 'Inventur 9490') ON CONFLICT DO NOTHING;
 -- The batch server processes: 151 stock sessions, 149 inventory close, 045 coupon numbers, 046
 -- customer payment rates of commissions.

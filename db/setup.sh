@@ -22,6 +22,12 @@ as_postgres "CREATE DATABASE $name OWNER $name"
 # The documents database that DocStorage (009) looks for; the binaries stay in $name (schema.sql).
 as_postgres "CREATE DATABASE wfuserdocuments_$name OWNER $name"
 PGPASSWORD=$name psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U $name -d $name -f schema.sql >/dev/null
+# SQL Server hands column names back as declared, PostgreSQL in lower case: the stand-in reads the
+# spelling of each name from tsDeclaredNames (the commonest mixed-case spelling in schema.sql).
+{ echo "CREATE TABLE tsDeclaredNames (Name varchar(128) PRIMARY KEY); COPY tsDeclaredNames FROM STDIN;"
+  grep -oE '[A-Za-z_][A-Za-z0-9_]*' schema.sql | grep '[a-z]' | grep '[A-Z]' | sort | uniq -c | sort -k1,1nr -k2 |
+    awk '!seen[tolower($2)]++ {print $2}'
+  echo '\.'; } | PGPASSWORD=$name psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U $name -d $name >/dev/null
 
 # The program keeps SysUser and SysPwd in its own encoding (StringFunctions.gsEncryptString:
 # each character's code plus 255, followed by "O").

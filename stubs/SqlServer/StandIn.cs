@@ -63,7 +63,22 @@ namespace SqlServer
         public override string ServerVersion => Inner.ServerVersion;
         public override ConnectionState State => Inner.State;
         public override void ChangeDatabase(string databaseName) => Inner.ChangeDatabase(databaseName);
-        public override void Open() => Inner.Open();
+        public override void Open() { Inner.Open(); Declared = moDeclared.GetOrAdd(Inner.ConnectionString, k => mLoadDeclared()); }
+
+        // SQL Server hands column names back as the table declares them, PostgreSQL in lower case:
+        // db/setup.sh keeps the declared spellings of db/schema.sql in tsDeclaredNames.
+        static readonly System.Collections.Concurrent.ConcurrentDictionary<string, Dictionary<string, string>> moDeclared = new System.Collections.Concurrent.ConcurrentDictionary<string, Dictionary<string, string>>();
+        internal Dictionary<string, string> Declared;
+        Dictionary<string, string> mLoadDeclared()
+        {
+            var d = new Dictionary<string, string>();
+            using (var c = new NpgsqlCommand("SELECT to_regclass('tsdeclarednames') IS NOT NULL", Inner))
+                if (!(bool)c.ExecuteScalar()) return d;
+            using (var c = new NpgsqlCommand("SELECT Name FROM tsDeclaredNames", Inner))
+            using (var r = c.ExecuteReader())
+                while (r.Read()) d[r.GetString(0).ToLowerInvariant()] = r.GetString(0);
+            return d;
+        }
         public override void Close() => Inner.Close();
         protected override void Dispose(bool disposing) { if (disposing) Inner.Dispose(); base.Dispose(disposing); }
     }
@@ -110,7 +125,8 @@ namespace SqlServer
         protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior)
         {
             var names = new Dictionary<string, string>();
-            return mRun(c => new StandInReader(c.ExecuteReader(behavior), names), false, names);
+            var declared = ((StandInConnection)Connection).Declared;
+            return mRun(c => new StandInReader(c.ExecuteReader(behavior), names, declared), false, names);
         }
 
         // The first row of a procedure's result gives its output parameters, column by name.
@@ -214,15 +230,15 @@ namespace SqlServer
         protected override void SetParameter(string name, DbParameter value) => moList[IndexOf(name)] = value;
     }
 
-    // Npgsql's reader, giving the columns the spelling their names have in the statement text
-    // (PostgreSQL hands them back in lower case) and a schema table without empty flags.
+    // Npgsql's reader, giving the columns the spelling their names have in the statement text, else
+    // in the schema (PostgreSQL hands them back in lower case) and a schema table without empty flags.
     public class StandInReader : DbDataReader
     {
         readonly NpgsqlDataReader moInner;
-        readonly Dictionary<string, string> moNames;
-        internal StandInReader(NpgsqlDataReader r, Dictionary<string, string> names) { moInner = r; moNames = names; }
+        readonly Dictionary<string, string> moNames, moDeclared;
+        internal StandInReader(NpgsqlDataReader r, Dictionary<string, string> names, Dictionary<string, string> declared) { moInner = r; moNames = names; moDeclared = declared; }
 
-        public override string GetName(int i) => moNames.TryGetValue(moInner.GetName(i), out var s) ? s : moInner.GetName(i);
+        public override string GetName(int i) => moNames.TryGetValue(moInner.GetName(i), out var s) || (moDeclared != null && moDeclared.TryGetValue(moInner.GetName(i), out s)) ? s : moInner.GetName(i);
         public override int GetOrdinal(string name)
         {
             for (int i = 0; i < FieldCount; i++) if (string.Equals(moInner.GetName(i), name, StringComparison.OrdinalIgnoreCase)) return i;

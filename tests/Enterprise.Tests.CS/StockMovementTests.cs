@@ -234,4 +234,38 @@ public class StockMovementTests
         Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdStockSessionPos", "SessionID=9516 AND PosState=1"));
         Assert.StartsWith("2 ", ClientValues.gsGetClientValue(oClientInfo, "ProcessStockSessionMsg", ""));
     }
+
+    // 149's close: refused while a position is uncounted; once counted, the server process books
+    // the count into the inventory's stock session and marks the inventory closed.
+    [Fact]
+    public void InventoryCloseBooksTheCountIntoItsSessionOnlyWhenAllIsCounted()
+    {
+        var oClientInfo = goPrepare(9521);
+        DataMethods2.glDBDelete(oClientInfo, "tdStockSessionPos", "SessionID IN (SELECT StockSessionID FROM tdInventory WHERE InventoryID=9495)");
+        DataMethods2.glDBDelete(oClientInfo, "tdInventoryPos", "InventoryID=9495");
+        DataMethods2.glDBDelete(oClientInfo, "tdInventory", "InventoryID=9495");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdInventory (InventoryID, InventoryDesc) VALUES (9495, 'Inventur 9495')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdInventoryPos (PosID, InventoryID, InventoryPosID, ProductID, WarehouseID, BalanceSystem) VALUES (94951, 9495, 1, 9521, 9521, 0)");
+        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='InventoryClose'");
+        string sParams = "<Params><cboInventoriesOpen>9495</cboInventoriesOpen><cboValuation>ValuationPrice</cboValuation><chkRemoveNegative></chkRemoveNegative></Params>";
+
+        int lCount = 0;
+        Assert.False(ServerProcess.gbStartServerProcess(oClientInfo, "InventoryClose", sParams, ref lCount));
+        Assert.Contains("noch nicht alle Inventurpositionen", oClientInfo.oErrors.sErrText());
+        oClientInfo.oErrors.bClear();
+        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='InventoryClose'");
+
+        DataMethods2.glDBUpdate(oClientInfo, "tdInventoryPos", "BalanceCount=6", "PosID=94951");
+        Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "InventoryClose", sParams, ref lCount), oClientInfo.oErrors.sErrText());
+        Assert.Equal(1, lCount);
+        bool bEnd = false;
+        int lItem = 0;
+        while (!bEnd)
+            Assert.True(ServerProcess.gbProcessItems(oClientInfo, "InventoryClose", ref bEnd, ref lItem));
+        Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, "InventoryClose", false), oClientInfo.oErrors.sErrText());
+
+        Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "IsClosed", "tdInventory", "InventoryID=9495"));
+        int lSessionID = DataMethods.glGetDBValue(oClientInfo, "StockSessionID", "tdInventory", "InventoryID=9495");
+        Assert.Equal(6m, DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdStockSessionPos", "SessionID=" + lSessionID + " AND ProductID=9521 AND TargetWarehouseID=9521", 0m));
+    }
 }
