@@ -2470,3 +2470,335 @@ INSERT INTO tdAddresses (AddressID, Matchcode) VALUES (9342, 'Memo') ON CONFLICT
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('BusinessLink', 'SaveAddressMemo', 1, 1, 3, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.SaveAddressMemo')
 ON CONFLICT DO NOTHING;
+-- ---------------------------------------------------------------------------------------------
+-- 103 BusinessTasks.Manufacturing.Components: a bill of materials (tdComponents, one row a
+-- product's version) and its positions; a fixed type-1 position brings in the referenced bill.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdComponents ADD COLUMN IF NOT EXISTS ProductID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS VariantID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS VersionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Status integer NOT NULL DEFAULT 0;
+ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS ParentID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PosIndex integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ReferenceIsFixed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferenceKeyVariantID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ReferenceKeyVersionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,8) NOT NULL DEFAULT 0;
+INSERT INTO tdComponents (ComponentID, DescriptionText, ProductID, VersionID, Status) VALUES (10301, 'Tisch', 10311, 1, 1), (10302, 'Platte', 10312, 1, 1)
+ON CONFLICT DO NOTHING;
+INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ParentID, PosIndex, ComponentPosTypeID, ReferenceKeyID, ReferenceKeyVersionID, ReferenceIsFixed, BaseQuantity) VALUES
+  (1030101, 10301, 0, 1, 2, 10313, 0, 0, 4), (1030102, 10301, 0, 2, 1, 10312, 1, -1, 2),
+  (1030103, 10301, 1030101, 1, 2, 10314, 0, 0, 1), (1030201, 10302, 0, 1, 2, 10313, 0, 0, 1)
+ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdComponentPosTypes (ComponentPosTypeID integer PRIMARY KEY, EntityName varchar(100));
+INSERT INTO tdComponentPosTypes (ComponentPosTypeID, EntityName) VALUES (1, 'Components'), (2, 'Products'), (3, 'Workprocesses') ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (10311, 'P-10311', 'Stk'), (10312, 'P-10312', 'Stk'), (10313, 'P-10313', 'Stk'),
+  (10314, 'P-10314', 'Stk') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 102 BusinessTasks.Calculation: a product's flags that steer how its bill is calculated.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS PPSVariantMatching smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS NoPPSSubOrderCreating smallint NOT NULL DEFAULT 0;
+
+-- ---------------------------------------------------------------------------------------------
+-- 107 BusinessTasks.HRMEmployeeAbsences: absence types, the vacation row per employee and year,
+-- leave requests with their log and status names, and a time model (tdTimeModelEntries per
+-- weekday, tdTimeModelMembers) that the absence-day count follows when the general property
+-- AbsenteeismPlaningUseTimeModel is set. The request keeps its replacement employee ID as text
+-- (the code writes it as a string) and compares it with integer IDs, as SQL Server converts
+-- them: = between text and integer compares as text.
+-- ---------------------------------------------------------------------------------------------
+CREATE FUNCTION wf_text_eq_int(text, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS $$ SELECT $1 = $2::text $$;
+CREATE FUNCTION wf_int_eq_text(integer, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS $$ SELECT $1::text = $2 $$;
+CREATE OPERATOR = (LEFTARG = text, RIGHTARG = integer, FUNCTION = wf_text_eq_int);
+CREATE OPERATOR = (LEFTARG = integer, RIGHTARG = text, FUNCTION = wf_int_eq_text);
+CREATE TABLE IF NOT EXISTS tdAbsenteeismTypes (AbsenteeismTypeID integer PRIMARY KEY, AbsenteeismTypeDesc varchar(100),
+  SubstractFromTotal integer NOT NULL DEFAULT 0, IsSpecialLeave smallint NOT NULL DEFAULT 0, IsAbsenceReplacementRequired smallint NOT NULL DEFAULT 0,
+  ApprovalChain smallint NOT NULL DEFAULT 0, AutoApprove smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdEmployeeVacations (EmployeeVacationsID integer PRIMARY KEY, EmployeeID integer, CalendarYear integer,
+  AnnualVacationEntitlement numeric(19,4) NOT NULL DEFAULT 0, VacationDaysTaken numeric(19,4) NOT NULL DEFAULT 0,
+  RemainingVacationDays numeric(19,4) NOT NULL DEFAULT 0, CarryoverVacationDays numeric(19,4) NOT NULL DEFAULT 0,
+  ApprovedVacationDaysNotTaken numeric(19,4) NOT NULL DEFAULT 0, AbsenceReplacementEmployeeID varchar(255), ApproveAbsenceByEmployeeID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdEmployeeLeaveRequestStatus (EmployeeLeaveRequestStatusID integer PRIMARY KEY, StatusDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdEmployeeLeaveRequests (EmployeeLeaveRequestsID integer PRIMARY KEY, EmployeeID integer, AbsenteeismTypeID integer,
+  AbsenceStartDate timestamp, AbsenceEndDate timestamp, AbsenceDayCount numeric(19,4) NOT NULL DEFAULT 0, EmployeeLeaveRequestStatusID integer NOT NULL DEFAULT 0,
+  PreEmployeeLeaveRequestStatusID integer NOT NULL DEFAULT 0, AbsenceReplacementEmployeeID varchar(50), CreateAppointmentForAbsence smallint NOT NULL DEFAULT 0,
+  MemoText text, DeviationReason text, ApprovalEmployeeID integer NOT NULL DEFAULT 0, CreationDate timestamp, CreationUser varchar(50),
+  AbsenceRequestTaskID integer NOT NULL DEFAULT 0, PlannedAbsenceTaskID integer NOT NULL DEFAULT 0, AddApptTaskID integer NOT NULL DEFAULT 0,
+  ReplacementNotificationTaskID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdEmployeeLeaveRequestLogs (EmployeeLeaveRequestLogID integer PRIMARY KEY, EmployeeLeaveRequestsID integer, EmployeeID integer,
+  EmployeeMatchcode varchar(100), AbsenteeismTypeID integer, AbsenteeismTypeDesc varchar(100), AbsenceStartDate timestamp, AbsenceEndDate timestamp,
+  AbsenceDayCount numeric(19,4), EmployeeLeaveRequestStatusID integer, StatusDesc varchar(100), MemoText text, ApprovalEmployeeID integer,
+  ApprovalEmployeeName varchar(100), AbsenceReplacementEmployeeID integer, AbsenceReplacementEmployeeName varchar(100),
+  AnnualVacationEntitlement numeric(19,4), VacationDaysTaken numeric(19,4), RemainingVacationDays numeric(19,4), CreationDate timestamp,
+  CreationUser varchar(50), ChangeDate timestamp, ChangeUser varchar(50));
+ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS ResourceTypeID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS UserInitials varchar(50);
+CREATE TABLE IF NOT EXISTS tdTimeModelMembers (TimeModelID integer, TimeModelMemberID integer, UseFrom timestamp, UseTo timestamp);
+CREATE TABLE IF NOT EXISTS tdAbsenteeismSpecialDays (SpecialDay timestamp, Description varchar(100), HalfDay smallint NOT NULL DEFAULT 0);
+ALTER TABLE tdTimeModelEntries ADD COLUMN IF NOT EXISTS TimeModelID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsDay integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS IsDate timestamp, ADD COLUMN IF NOT EXISTS TimeModelEntryDesc varchar(100);
+INSERT INTO tdEmployeeLeaveRequestStatus (EmployeeLeaveRequestStatusID, StatusDesc) VALUES (1, 'geplant'), (2, 'genehmigt'), (3, 'abgelehnt');
+INSERT INTO tdAbsenteeismTypes (AbsenteeismTypeID, AbsenteeismTypeDesc, SubstractFromTotal) VALUES (10701, 'Urlaub', -1), (10702, 'Freizeitausgleich', 0);
+INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('AbsenteeismPlaningUseTimeModel', '-1');
+-- Time model 10701: Monday to Thursday are working days.
+INSERT INTO tdTimeModelEntries (EntryID, TimeModelID, IsDay, Available) VALUES (10701, 10701, 1, -1), (10702, 10701, 2, -1), (10703, 10701, 3, -1), (10704, 10701, 4, -1);
+INSERT INTO tdAddresses (AddressID, Matchcode, Name1) VALUES (10701, 'Urlauber', 'Uwe Urlauber'), (10702, 'Chefin', 'Carla Chefin') ON CONFLICT DO NOTHING;
+INSERT INTO tdEmployees (EmployeeID, AddressID, EmployeeNumber, EmployeeTimeModelID) VALUES (10701, 10701, 'MA-10701', 10701), (10702, 10702, 'MA-10702', 0)
+ON CONFLICT DO NOTHING;
+INSERT INTO tdEmployeeVacations (EmployeeVacationsID, EmployeeID, CalendarYear, AnnualVacationEntitlement, RemainingVacationDays, ApproveAbsenceByEmployeeID)
+VALUES (10701, 10701, 2026, 30, 30, 10702);
+
+-- ---------------------------------------------------------------------------------------------
+-- 041 BusinessTasks.Reporting.HRM: the absence report of employee 10703 for 2025 (a carry-over
+-- of 5 days, two approved vacations, one time-off request that leaves the balance alone, one
+-- declined request the report leaves out).
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('EmployeeAbsences', 'dorrador.BusinessTasks.Reporting.HRM', 'EmployeeAbsences', 'dorrador.BusinessTasks.Reporting.HRM.EmployeeAbsences');
+INSERT INTO tdAddresses (AddressID, Matchcode, Name1) VALUES (10703, 'Berichtet', 'Berta Berichtet') ON CONFLICT DO NOTHING;
+INSERT INTO tdEmployees (EmployeeID, AddressID, EmployeeNumber) VALUES (10703, 10703, 'MA-10703') ON CONFLICT DO NOTHING;
+INSERT INTO tdEmployeeVacations (EmployeeVacationsID, EmployeeID, CalendarYear, AnnualVacationEntitlement, CarryoverVacationDays, ApproveAbsenceByEmployeeID)
+VALUES (10703, 10703, 2025, 30, 5, 10702);
+INSERT INTO tdEmployeeLeaveRequests (EmployeeLeaveRequestsID, EmployeeID, AbsenteeismTypeID, AbsenceStartDate, AbsenceEndDate, AbsenceDayCount,
+  EmployeeLeaveRequestStatusID, AbsenceReplacementEmployeeID, ApprovalEmployeeID) VALUES
+  (10711, 10703, 10701, '2025-03-03 08:00', '2025-03-05 17:00', 3, 2, '', 10702),
+  (10712, 10703, 10702, '2025-04-07 08:00', '2025-04-07 17:00', 1, 2, '', 10702),
+  (10713, 10703, 10701, '2025-05-12 08:00', '2025-05-13 17:00', 2, 3, '', 10702),
+  (10714, 10703, 10701, '2025-08-04 08:00', '2025-08-05 17:00', 2, 2, '', 10702);
+
+-- ---------------------------------------------------------------------------------------------
+-- 026 CMS visitor login: site type 26 (class 3) names the add-in; site 26 is its page (layout 26).
+-- A visitor is a CMS user (tdCMSUsers: an address 1000 or a contact 1050) with its own password.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CMSEntry smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS CMSEntry smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdCMSUsers (CMSAccount integer, CMSAccountType integer NOT NULL DEFAULT 1000, PRIMARY KEY (CMSAccount, CMSAccountType));
+CREATE TABLE IF NOT EXISTS tdCMSUsersPassword (CMSAccount integer, CMSAccountType integer, Password varchar(255), PRIMARY KEY (CMSAccount, CMSAccountType));
+CREATE TABLE IF NOT EXISTS tdCMSGeneralProperties (CMSID integer NOT NULL DEFAULT 1, PropertyName varchar(100), PropertyValue varchar(4000),
+  PRIMARY KEY (CMSID, PropertyName));
+CREATE TABLE IF NOT EXISTS tdCMSLogin (SiteTypeID integer PRIMARY KEY, SimpleLogin integer NOT NULL DEFAULT 0, EMailLogin varchar(255),
+  B2BStatusFlag integer NOT NULL DEFAULT 0, TargetStatus integer NOT NULL DEFAULT 0, TargetStatusSub integer NOT NULL DEFAULT 0,
+  TargetLogin integer NOT NULL DEFAULT 0, TargetLoginGroup integer NOT NULL DEFAULT 0, TargetLogoff integer NOT NULL DEFAULT 0,
+  TargetLogoffGroup integer NOT NULL DEFAULT 0, ClearCache smallint NOT NULL DEFAULT 0, AutoPWDMail smallint NOT NULL DEFAULT 0,
+  AskPasswordTargetGroupID integer NOT NULL DEFAULT 0, AskPasswordTargetSiteID integer NOT NULL DEFAULT 0,
+  ChangePasswordTargetGroupID integer NOT NULL DEFAULT 0, ChangePasswordTargetSiteID integer NOT NULL DEFAULT 0,
+  DeactivateTargetGroupID integer NOT NULL DEFAULT 0, DeactivateTargetSiteID integer NOT NULL DEFAULT 0);
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID, AssemblyName, ClassName) VALUES
+  (26, 'Anmeldung Besucher', 3, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInLogin', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInLogin.Login');
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (26, 'Anmeldung Besucher', 26, '<DIV><INPUT NAME="txtUser"><INPUT NAME="txtEMail"><INPUT NAME="txtPwd"></DIV>');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (26, 'Anmeldung Besucher', 1, 26, 26);
+CREATE TABLE IF NOT EXISTS tdCMSShowLanguages (ShowLanguage varchar(10) PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdCMSUserCatalogMembers (CatalogID integer, AccountID integer, AccountType integer, PRIMARY KEY (CatalogID, AccountID, AccountType));
+INSERT INTO tdCMSLogin (SiteTypeID) VALUES (26);
+UPDATE tdAddresses SET EMail = 'einkauf@mueller.example', CMSEntry = -1 WHERE AddressID = 12211;
+INSERT INTO tdCMSUsers (CMSAccount, CMSAccountType) VALUES (12211, 1000);
+
+-- 145 BusinessTasks.Sales.OrderTools.ZUGFeRD1: what the ZUGFeRD 1.0 export of a sales order reads
+-- (the customer's reference and DUNS numbers, the division's tax numbers, the collection type's
+-- kind, the contact's department, the bank data's account and bank) and its tax import.
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS ReferenceNumber varchar(50);
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS DUNSNumber varchar(20);
+ALTER TABLE tdDivisions ADD COLUMN IF NOT EXISTS TaxNumber varchar(50), ADD COLUMN IF NOT EXISTS EUVATNumber varchar(50);
+ALTER TABLE tdPaymentConditions ADD COLUMN IF NOT EXISTS ConditionShortDesc varchar(100);
+ALTER TABLE tdCollectionTypes ADD COLUMN IF NOT EXISTS CollectionTypeDesc varchar(100), ADD COLUMN IF NOT EXISTS IsCreditCard smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PaymentSystem varchar(50), ADD COLUMN IF NOT EXISTS HasBankAccount smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS Department varchar(100);
+ALTER TABLE tdBankData ADD COLUMN IF NOT EXISTS Bank varchar(100), ADD COLUMN IF NOT EXISTS BankNumber varchar(20), ADD COLUMN IF NOT EXISTS BankAccountNumber varchar(50);
+
+-- ---------------------------------------------------------------------------------------------
+-- 050 OpenItems.TransferAccounting.Dtv (DATEV), 162 OpenItems.TransferAccounting.Asc (ASCII):
+-- the plug-ins of 112's transfer run, chosen by a division's setting Application (AppID 5 the
+-- DATEV writer, 6 the ASCII files, as their lAppType); the tax key's accounts per division and
+-- side (SalesTax -1 sales, 0 purchases), the DATEV disk numbers per fiscal year and the batches
+-- of the DATEV transfer of booking sessions.
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tdTransferAccountingApps (AppID, AppComponent) VALUES (5, 'Dtv'), (6, 'Asc') ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdTaxAccounts (SalesTax smallint, TaxKey integer, DivisionNr integer, ImpersonalAccount integer NOT NULL DEFAULT 0,
+  ClearingAccount integer NOT NULL DEFAULT 0, TaxAccount integer NOT NULL DEFAULT 0, CashDiscountAccount integer NOT NULL DEFAULT 0, AccountTemplate varchar(100),
+  PRIMARY KEY (SalesTax, TaxKey, DivisionNr));
+CREATE TABLE IF NOT EXISTS tdTaxKeyTaxCodes (AppType integer, TaxKey integer, ValidFrom timestamp, TaxCode integer NOT NULL DEFAULT 0,
+  TaxCode2 integer NOT NULL DEFAULT 0, PRIMARY KEY (AppType, TaxKey, ValidFrom));
+CREATE TABLE IF NOT EXISTS tdTransferAccountingDatevNumbers (FiscalYear integer PRIMARY KEY, DiskNumber integer NOT NULL DEFAULT 0,
+  TransferNumber integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDatevTransferBatches (BatchID integer PRIMARY KEY, DivisionNr integer, UserName varchar(50), CreationDate timestamp);
+
+-- ---------------------------------------------------------------------------------------------
+-- 055 BusinessTasks.Accounting.AccountingLiquidity: liquidity schemas (positions in PosIndex order;
+-- PosTypeID 2 periodic values, 3 a liquidity method by MethodID, 8 manual values), methods beyond
+-- the built-in IDs 0-23, a user's calculation with its columns (0 overdue, then one per interval)
+-- and values; the calculation as the server process "AccountingLiquidity" (sParams the dialog's
+-- <Values>: txtLiquiditySchema, cboInterval 0 day/1 week/2 month, txtDateTo, ...).
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdLiquiditySchemaPos (PosID integer PRIMARY KEY, SchemaID integer, PosIndex integer NOT NULL DEFAULT 0,
+  PosTypeID integer NOT NULL DEFAULT 0, MethodID integer NOT NULL DEFAULT 0, PosDescription varchar(255), PaymentCondition integer NOT NULL DEFAULT 0,
+  PosValue varchar(255));
+CREATE TABLE IF NOT EXISTS tdLiquidityMethods (MethodID integer PRIMARY KEY, MethodDescription varchar(255), Edition varchar(255),
+  BusinessTask varchar(255), BusinessTaskFullName varchar(255));
+CREATE TABLE IF NOT EXISTS tdLiquidityCalculations (CalcID integer PRIMARY KEY, UserName varchar(50), CalcDescription varchar(255), SchemaID integer,
+  LiquidFunds numeric(19,4) NOT NULL DEFAULT 0, AllDivisions smallint NOT NULL DEFAULT 0, "interval" integer NOT NULL DEFAULT 0, StartDate timestamp, FirstDate timestamp);
+CREATE TABLE IF NOT EXISTS tdLiquidityCalcColumns (CalcID integer, ColumnIndex integer, ColumnDescription varchar(255), PRIMARY KEY (CalcID, ColumnIndex));
+CREATE TABLE IF NOT EXISTS tdLiquidityCalcValues (CalcID integer, PosID integer, ColumnIndex integer, "value" numeric(19,4) NOT NULL DEFAULT 0,
+  PRIMARY KEY (CalcID, PosID, ColumnIndex));
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('AccountingLiquidity', 'dorrador.BusinessTasks.Accounting.AccountingLiquidity', 'dorrador.BusinessTasks.Accounting.AccountingLiquidity.CalculationProcess', 50)
+ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 028 prospect registration: site type 28 (class 4) names the add-in; site 28 is its page
+-- (layout 28); a registered visitor becomes an address with a prospect; name and e-mail mandatory.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS MarketingAttribute varchar(100), ADD COLUMN IF NOT EXISTS AddressGroup varchar(50),
+  ADD COLUMN IF NOT EXISTS PortalID varchar(50), ADD COLUMN IF NOT EXISTS NoNewsletters smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdProspects (ProspectID integer PRIMARY KEY, AddressID integer, ProspectNumber varchar(50), ProspectGroup varchar(50),
+  Representative integer NOT NULL DEFAULT 0, ProspectSource varchar(100));
+CREATE TABLE IF NOT EXISTS tdAddressSectors (AddressID integer PRIMARY KEY, IndustrySectorID integer);
+CREATE TABLE IF NOT EXISTS tdMarketingGroupMembers (MarketingGroup varchar(100), AddressID integer);
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypeCreateProspects (SiteTypeID integer PRIMARY KEY, FieldInfo text, FieldNames text, FieldKeys text,
+  MandetoryFields text, ErrText varchar(4000), ActionInfo varchar(255), ActionCallback varchar(255), ActionGetDate varchar(255), TaskUser varchar(50),
+  AddressStatusID integer NOT NULL DEFAULT 0, ProspectStatusID integer NOT NULL DEFAULT 0, CustomerStatusID integer NOT NULL DEFAULT 0,
+  TargetSiteID integer NOT NULL DEFAULT 0, TargetSiteGroupID integer NOT NULL DEFAULT 0, CreateSalesContact smallint NOT NULL DEFAULT 0,
+  ContactDesc varchar(255), ContactType integer NOT NULL DEFAULT 0, ContactTopic integer NOT NULL DEFAULT 0, ContactResult integer NOT NULL DEFAULT 0,
+  ProspectGroup varchar(50), Representative integer NOT NULL DEFAULT 0, CRMEventID integer NOT NULL DEFAULT 0, LoginMode integer NOT NULL DEFAULT 0,
+  CreatorName varchar(50), AutoPDWMail smallint NOT NULL DEFAULT 0, CreateProspect smallint NOT NULL DEFAULT 0, AddressGroup varchar(50),
+  InitAddressStatusID integer NOT NULL DEFAULT 0, MailSequenceID integer NOT NULL DEFAULT 0, LeadDesc varchar(255), LeadSource integer NOT NULL DEFAULT 0,
+  MarketingAttribute varchar(100), EMail varchar(255), MailSubject varchar(255), CreateAddressReference integer NOT NULL DEFAULT 0,
+  CMSUserCatalogs integer NOT NULL DEFAULT 0, SetCookieInfo smallint NOT NULL DEFAULT 0, ProspectSource varchar(100), StatusFields text);
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypeCreateProspectFields (SiteTypeID integer, FieldName varchar(100), Mandetory integer NOT NULL DEFAULT 0,
+  FieldMessage varchar(255), MinFieldLength integer, MandetoryOrder integer, MinFieldLengthMessage varchar(255), FieldFormat varchar(255),
+  PRIMARY KEY (SiteTypeID, FieldName));
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID, AssemblyName, ClassName) VALUES
+  (28, 'Registrierung', 4, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInProspects', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInProspects.CreateProspects');
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (28, 'Registrierung', 28, '<DIV><INPUT NAME="txtProspectName1"><INPUT NAME="txtProspectEMail"></DIV>');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (28, 'Registrierung', 1, 28, 28);
+INSERT INTO tdCMSSiteTypeCreateProspects (SiteTypeID, CreateProspect, ProspectGroup, ProspectSource, CreateAddressReference) VALUES (28, -1, 'Web', 'CMS', -1);
+INSERT INTO tdCMSSiteTypeCreateProspectFields (SiteTypeID, FieldName, Mandetory, FieldMessage) VALUES
+  (28, 'txtProspectName1', -1, 'Firma'), (28, 'txtProspectEMail', -1, 'E-Mail');
+
+-- ---------------------------------------------------------------------------------------------
+-- 029 shopping cart: site type 29 (class 17) adds products to the visitor's cart (site 29), site
+-- type 291 (class 20) turns the cart into a sales order of order type 2 (site 291).
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypeShoppingCartAdd (SiteTypeID integer PRIMARY KEY, AddQuantity smallint NOT NULL DEFAULT 0,
+  TargetAddSiteID integer NOT NULL DEFAULT 0, TargetAddSiteGroupID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypeShoppingCartCreateOrder (SiteTypeID integer PRIMARY KEY, OrderTypeID integer NOT NULL DEFAULT 0,
+  OrderStatusID integer NOT NULL DEFAULT 0, AddressStatusID integer NOT NULL DEFAULT 0, SAddressStatusID integer NOT NULL DEFAULT 0,
+  PAddressStatusID integer NOT NULL DEFAULT 0, PaymentStatusID integer NOT NULL DEFAULT 0, ShopOwner varchar(255), SubjectText varchar(255),
+  MailSiteID integer NOT NULL DEFAULT 0, MailSiteGroupID integer NOT NULL DEFAULT 0, InsertContact smallint NOT NULL DEFAULT 0,
+  TargetSubmitSiteID integer NOT NULL DEFAULT 0, TargetSubmitSiteGroupID integer NOT NULL DEFAULT 0, ContactDesc varchar(255),
+  ContactType varchar(50), ContactTopic varchar(50), ContactResult varchar(50), SaveNotFinal smallint NOT NULL DEFAULT 0,
+  CartStatusID integer NOT NULL DEFAULT 0, UserInitials varchar(50), CheckAddressMode integer NOT NULL DEFAULT 0, CheckAddressErrText varchar(255),
+  NoEmptyShoppingPos smallint NOT NULL DEFAULT 0, CreateDeliveryAddress smallint NOT NULL DEFAULT 0, CartFields text,
+  OrderTypeStatusID integer NOT NULL DEFAULT 0, SAddressIDStatusID integer NOT NULL DEFAULT 0, PAddressIDStatusID integer NOT NULL DEFAULT 0,
+  ProspectStatusID integer NOT NULL DEFAULT 0);
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID, AssemblyName, ClassName) VALUES
+  (29, 'In den Warenkorb', 17, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInShoppingCart', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInShoppingCart.ShoppingCartAdd'),
+  (291, 'Bestellen', 20, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInShoppingCart', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInShoppingCart.ShoppingCartCreateOrder');
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (29, 'Artikel', 29, '<DIV><INPUT NAME="txtCartQuantityAdd9471_0"></DIV>'),
+  (291, 'Bestellen', 291, '<DIV></DIV>');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (29, 'Artikel', 1, 29, 29), (291, 'Bestellen', 1, 291, 291);
+INSERT INTO tdCMSSiteTypeShoppingCartAdd (SiteTypeID, AddQuantity) VALUES (29, -1);
+INSERT INTO tdCMSSiteTypeShoppingCartCreateOrder (SiteTypeID, OrderTypeID) VALUES (291, 2);
+
+-- ---------------------------------------------------------------------------------------------
+-- 038 Manufacturing.ProductionOrders: a production order made from the bill of materials of
+-- component 9381 (product 9381, 3 pieces of material 9382 each); the head and position states
+-- with their flags, the order history. The ids of the orders come from tsRecordIDs.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdComponents ADD COLUMN IF NOT EXISTS ProductID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS VariantID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS VersionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ComponentUnit varchar(50), ADD COLUMN IF NOT EXISTS BaseUnit varchar(50),
+  ADD COLUMN IF NOT EXISTS ScrapPercentage numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ScrapProductID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ScrapVariantID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS ParentID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PosIndex integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferenceKeyVariantID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ReferenceKeyVersionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferenceIsFixed smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ExternalProduction integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AskExternal smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdProductionStates (StateID integer PRIMARY KEY, StateDesc varchar(100), StateIndex integer NOT NULL DEFAULT 0,
+  PosTypeID integer NOT NULL DEFAULT 0, ParentStateID integer NOT NULL DEFAULT 0, IsOrderState smallint NOT NULL DEFAULT 0,
+  IsPosState smallint NOT NULL DEFAULT 0, IsStart smallint NOT NULL DEFAULT 0, IsConfirm smallint NOT NULL DEFAULT 0, IsFinal smallint NOT NULL DEFAULT 0,
+  NoQuantity smallint NOT NULL DEFAULT 0, IsInformation smallint NOT NULL DEFAULT 0, IsRelease smallint NOT NULL DEFAULT 0,
+  IsLocked smallint NOT NULL DEFAULT 0, CreateResourcePlan smallint NOT NULL DEFAULT 0, ContinuousScheduling smallint NOT NULL DEFAULT 0,
+  StockIn smallint NOT NULL DEFAULT 0, StockOut smallint NOT NULL DEFAULT 0, StockMove smallint NOT NULL DEFAULT 0,
+  InsertInPlanning smallint NOT NULL DEFAULT 0, InsertOutPlanning smallint NOT NULL DEFAULT 0, IsCostState smallint NOT NULL DEFAULT 0,
+  IsPlanCostState smallint NOT NULL DEFAULT 0, IsProposalState smallint NOT NULL DEFAULT 0, UpdateInPlanning smallint NOT NULL DEFAULT 0,
+  UpdateOutPlanning smallint NOT NULL DEFAULT 0, RemovePlanning smallint NOT NULL DEFAULT 0, CheckMaxQuantity smallint NOT NULL DEFAULT 0,
+  Produced smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrders (ProductionOrderID integer PRIMARY KEY, OrderNumber varchar(50), ComponentID integer NOT NULL DEFAULT 0,
+  VariantID integer NOT NULL DEFAULT 0, MainProductionOrderID integer NOT NULL DEFAULT 0, ProductionProposalID integer NOT NULL DEFAULT 0,
+  SalesOrderPosID integer NOT NULL DEFAULT 0, ComponentUnit varchar(50), BaseUnit varchar(50), CreationDate timestamp, CreationUser varchar(50),
+  DivisionNr integer NOT NULL DEFAULT 0, StateSet smallint NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp,
+  StockSessionID integer NOT NULL DEFAULT 0, IsDateSimulation smallint NOT NULL DEFAULT 0, IsClosed smallint NOT NULL DEFAULT 0,
+  IsFinalized smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderStates (ProductionOrderStateID integer PRIMARY KEY, ProductionOrderID integer, StateID integer,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, StateDate timestamp, CalcPrice numeric(19,4) NOT NULL DEFAULT 0, ParentStateID integer NOT NULL DEFAULT 0,
+  ParentPOPosStateID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, ScrapQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  CombinedFromId integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderPositions (ProductionOrderPosID integer PRIMARY KEY, ProductionOrderID integer, ParentID integer NOT NULL DEFAULT 0,
+  PosIndex integer NOT NULL DEFAULT 0, ComponentPosID integer NOT NULL DEFAULT 0, ComponentPosTypeID integer NOT NULL DEFAULT 0,
+  ReferenceKeyID integer NOT NULL DEFAULT 0, ReferenceKeyVariantID integer NOT NULL DEFAULT 0, ReferenceKeyVersionID integer NOT NULL DEFAULT 0,
+  ReferenceProductionOrderID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, ComponentPosUnit varchar(50),
+  ComponentBaseQuantity numeric(19,4) NOT NULL DEFAULT 0, ExternalProduction integer NOT NULL DEFAULT 0, SupplierID integer NOT NULL DEFAULT 0,
+  ExtProductID integer NOT NULL DEFAULT 0, WorkcenterID integer NOT NULL DEFAULT 0, DescriptionText varchar(255), StateSet smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStates (ProductionOrderPositionStateID integer PRIMARY KEY, ProductionOrderPosID integer,
+  ProductionOrderID integer, StateID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0, StateDate timestamp, CalcPrice numeric(19,4) NOT NULL DEFAULT 0,
+  ParentPosStateID integer NOT NULL DEFAULT 0, HeadStateID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderHistory (HistoryID integer PRIMARY KEY, Username varchar(50), HistoryDate timestamp);
+CREATE TABLE IF NOT EXISTS tdProductionOrderHistoryPositions (HistoryPosID integer PRIMARY KEY, HistoryID integer, ProductionOrderID integer,
+  ProductionOrderPosID integer NOT NULL DEFAULT 0, ProductionStateID integer, IsOrderState smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdComponentPosExternalProductionTypes (ExternalProductionTypeID integer PRIMARY KEY, ComponentPosTypeID integer NOT NULL DEFAULT 0,
+  IsExternalProduction smallint NOT NULL DEFAULT 0, IsInformation smallint NOT NULL DEFAULT 0, IsDefault smallint NOT NULL DEFAULT 0,
+  IsStockReturn smallint NOT NULL DEFAULT 0);
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (9381, 'P-9381', 'Stk'), (9382, 'P-9382', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponents (ComponentID, DescriptionText, ProductID, ComponentUnit, BaseUnit) VALUES (9381, 'Baugruppe', 9381, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ComponentPosTypeID, ReferenceKeyID, PosIndex, Quantity, ComponentPosUnit, BaseUnit) VALUES
+  (938101, 9381, 2, 9382, 1, 3, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, IsOrderState, IsPosState, IsStart) VALUES
+  (9381, 'Angelegt', 1, 0, -1, 0, -1), (9382, 'Material angelegt', 1, 2, 0, -1, -1) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 033 CMS transfer: the tables a site-group export takes (tsCMSTransfer: key field and the fields
+-- that refer to other records), the old-to-new ID mapping of the imports and the CMS change log;
+-- site group 331 (tree 1.331.) with site 331 is exported and imported into group 332.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tsCMSTransfer (CMSTable varchar(100) PRIMARY KEY, KeyField varchar(100), SubKeyField varchar(100),
+  LayoutFields varchar(255), FormatFields varchar(255), ContentFields varchar(255), SiteFields varchar(255), StyleFields varchar(255),
+  StatusFields varchar(255), SiteGroupFields varchar(255), SiteTypeFields varchar(255), ContentTypeFields varchar(255),
+  EventFields varchar(255), SearchDefinitionFields varchar(255), CMSInfoFields varchar(255), CMSLinkFields varchar(255),
+  ChangedFields varchar(255), ChangedFields2 varchar(255), NoImportDelete smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSTransferMapping (TableName varchar(100), OrigID varchar(100), TransferID varchar(100), TemplateName varchar(100));
+CREATE TABLE IF NOT EXISTS tdCMSChangeLog (EntityName varchar(100), RecordID integer, HasChanged smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (EntityName, RecordID));
+CREATE TABLE IF NOT EXISTS tdCMSSiteGroupContents (SiteGroupID integer, ContentID integer, PRIMARY KEY (SiteGroupID, ContentID));
+CREATE TABLE IF NOT EXISTS tdPrintFormsMemberContent (MemberID integer, Row integer, Col integer, Content text, ActionID integer NOT NULL DEFAULT 0,
+  Align varchar(20), ActionText text, Params text, CustomFieldParams text);
+CREATE TABLE IF NOT EXISTS tdCMSDataViews (SiteTypeID integer, DataView integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSBusinessSearchDefinitions (DefinitionID integer PRIMARY KEY, UserDataViewID integer NOT NULL DEFAULT 0);
+ALTER TABLE tdCMSLayouts ADD COLUMN IF NOT EXISTS CacheLayout text;
+INSERT INTO tsCMSTransfer (CMSTable, KeyField, SiteGroupFields) VALUES ('tdCMSSiteGroups', 'SiteGroupID', ''), ('tdCMSSites', 'SiteID', 'MainSiteGroupID');
+INSERT INTO tdCMSSiteGroups (SiteGroupID, SiteGroupDesc, SiteGroupTree) VALUES (331, 'Export', '1.331.'), (332, 'Ziel', '1.332.');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (331, 'Exportseite', 331, 1);
+INSERT INTO tdCMSSiteGroupSites (SiteGroupID, SiteID) VALUES (331, 331);
+-- New sites and site groups of an import are numbered after the seeded ones.
+INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdCMSSites', 1000), ('tdCMSSiteGroups', 1000) ON CONFLICT (TableName) DO NOTHING;
+
+-- 162: what the ASCII transfer of a purchase invoice reads: the order type's financial kind
+-- (Fincancials 1 credit note, 2 cancellation, else invoice) and the positions' net turnover.
+ALTER TABLE tdPurchaseOrderTypes ADD COLUMN IF NOT EXISTS Fincancials integer NOT NULL DEFAULT 0;
+ALTER TABLE tdPurchaseOrderPos ADD COLUMN IF NOT EXISTS Turnover numeric(19,4) NOT NULL DEFAULT 0;
+
+-- 050: an impersonal account's own DATEV number and whether DATEV books its tax itself.
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS DatevAccount varchar(20), ADD COLUMN IF NOT EXISTS DatevAutomatic smallint NOT NULL DEFAULT 0;
+
+-- ---------------------------------------------------------------------------------------------
+-- 117 BusinessTasks.PPS.PPSOrderTools: the server process that stores how much of a PPS order can
+-- be produced right away (over the client value list OrderEditOrderList), an order with a stock
+-- material position; the component position an order position was made from.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdPPSOrders ADD COLUMN IF NOT EXISTS OrderDecimals integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MaxImmediatelySize numeric(19,4),
+  ADD COLUMN IF NOT EXISTS MaxImmediatelySizeCalcTime timestamp;
+ALTER TABLE tdPPSOrderPositions ADD COLUMN IF NOT EXISTS ComponentPosID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdWarehouseTypes ADD COLUMN IF NOT EXISTS UseDispo smallint NOT NULL DEFAULT 0;
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES ('CalculatePPSOrderImmediatelySize',
+  'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessCalculatePPSOrderImmediatelySize', 50) ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, ProductType, Stock) VALUES (11711, 'P-11711', 'Stk', 0, 10) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductStockInfo (ProductID, VariantID, DivisionNr, Stock) VALUES (11711, 0, 0, 10) ON CONFLICT DO NOTHING;
+INSERT INTO tdPPSOrders (PPSOrderID, PPSOrderNumber, ProductID, OrderQuantity) VALUES (11701, 'PA-11701', 11712, 10) ON CONFLICT DO NOTHING;
+INSERT INTO tdPPSOrderStates (PPSOrderID, State1, State3) VALUES (11701, 10, 4) ON CONFLICT DO NOTHING;
+INSERT INTO tdPPSOrderPositions (PPSOrderPosID, PPSOrderID, PosIndex, ComponentPosTypeID, ReferenceKeyID, ComponentQuantity) VALUES
+  (1170101, 11701, 1, 2, 11711, 2.5) ON CONFLICT DO NOTHING;
+

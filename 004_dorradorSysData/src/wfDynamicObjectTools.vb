@@ -694,6 +694,14 @@ Public Module Extensions
     End Function
 
     ''' <summary>
+    ''' The string, or an empty string for nothing.
+    ''' </summary>
+    <Extension()>
+    Public Function gsNzl(sString As String) As String
+        Return If(sString, "")
+    End Function
+
+    ''' <summary>
     ''' Creates a list of dynamic objects from a given recordset.
     ''' </summary>
     <Extension()>

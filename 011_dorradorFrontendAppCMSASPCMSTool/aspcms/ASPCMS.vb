@@ -72,6 +72,12 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
         Public bUseScript As Boolean = True
         ''' <summary>The page is built without its FORM tag (a site rendered into a mail).</summary>
         Public bNoFormTag As Boolean
+        ''' <summary>The CMS of the page (tdCMSGeneralProperties.CMSID); this program runs one.</summary>
+        Public sCMSID As String = "1"
+        ''' <summary>The visitor's CMS configuration is to be read anew (after a logoff that clears the cache).</summary>
+        Public bReloadConfig As Boolean
+        ''' <summary>The status ID that holds the division an order of the page goes to (0: none).</summary>
+        Public lDivisionStatusID As Integer
 
         Public ReadOnly Property wfCacheWebPageRoot() As String
             Get
@@ -136,6 +142,24 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
 
     ''' <summary>Formats (tdCMSFormats): the attributes and font written into an HTML tag.</summary>
     Public Class ASPCMSFormat
+        ''' <summary>Writes the formats (FormatID, Font, Format) to the format file CMS\Formats.xml of the application path.</summary>
+        Public Function bSaveFormatFile(ByVal oClientInfo As ClientInfo) As Boolean
+            Dim oXML As New System.Xml.XmlDocument
+            oXML.AppendChild(oXML.CreateElement("Formats"))
+            Dim rs As Recordset = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "FormatID,Font,Format", "tdCMSFormats", "", Nothing, "", "FormatID")
+            Do While Not rs.EOF
+                Dim oNode As System.Xml.XmlElement = oXML.CreateElement("Format")
+                oNode.SetAttribute("ID", rs("FormatID").sValue)
+                oNode.SetAttribute("Font", rs("Font").sValue)
+                oNode.InnerText = rs("Format").sValue
+                oXML.DocumentElement.AppendChild(oNode)
+                rs.MoveNext()
+            Loop
+            System.IO.Directory.CreateDirectory(System.IO.Path.Combine(oClientInfo.sAppPath, "CMS"))
+            oXML.Save(System.IO.Path.Combine(oClientInfo.sAppPath, "CMS", "Formats.xml"))
+            Return True
+        End Function
+
         Public Function sGetFormat(ByVal oInfo As ASPCMSInfo, ByVal lFormatID As Integer) As String
             If lFormatID = 0 Then Return ""
             Return DataMethods.gsGetDBValuePQ(oInfo.oClientInfo, "Format", "tdCMSFormats", "FormatID=@ID", New QueryParams("ID", lFormatID))

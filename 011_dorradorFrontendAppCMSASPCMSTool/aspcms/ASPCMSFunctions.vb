@@ -83,6 +83,15 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
         End Function
 
         ''' <summary>Adds a script include once to the page head.</summary>
+        ''' <summary>The form is posted for the first time: a refresh key (Refresh of the query, gsReplaceRefreshKey) already handled in the visitor's session marks a repeated post.</summary>
+        Public Function gbOrigCallSubmit(ByVal oInfo As ASPCMSInfo) As Boolean
+            Dim sKey As String = If(oInfo.oRequest Is Nothing, "", gsCStr(oInfo.oRequest.QueryString("Refresh")))
+            If sKey = "" Then Return True
+            If oInfo.oCMSInfos.sProp("LastRefreshKey", "") = sKey Then Return False
+            oInfo.oCMSInfos.Prop("LastRefreshKey") = sKey
+            Return True
+        End Function
+
         Public Function gbAddScriptInclude(ByVal oInfo As ASPCMSInfo, ByVal sScript As String) As Boolean
             Dim sTag As String = "<SCRIPT SRC=""" & sScript & """></SCRIPT>"
             If oInfo.sASPInclude.Contains(sTag) Then Return False

@@ -12,4 +12,36 @@ Namespace Global.dorrador.BusinessTasks.CMS.CMSTools
         End Function
     End Class
 
+    ''' <summary>
+    ''' Records of the CMS changed in this database (tdCMSChangeLog: EntityName, RecordID and
+    ''' HasChanged), which a transfer import keeps: a listed record keeps its changed fields, one
+    ''' with HasChanged set is left as it is.
+    ''' </summary>
+    Public Class ChangeLog
+        Public Shared Function gbGetItemValues(ByVal oClientInfo As ClientInfo, ByVal lRecordID As Integer, ByVal sEntityName As String, ByRef bChanged As Boolean, ByRef bHasChanged As Boolean) As Boolean
+            Dim rs As Recordset = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "HasChanged", "tdCMSChangeLog", "EntityName=@Entity AND RecordID=@ID", moParams(lRecordID, sEntityName))
+            bChanged = Not rs.EOF
+            bHasChanged = bChanged AndAlso rs("HasChanged").lValue <> 0
+            Return True
+        End Function
+
+        ''' <summary>Sets the record's HasChanged flag, or with bRemove takes the record off the list.</summary>
+        Public Shared Function gbSetHasChanged(ByVal oClientInfo As ClientInfo, ByVal lRecordID As Integer, ByVal sEntityName As String, ByVal bHasChanged As Boolean, ByVal bRemove As Boolean) As Boolean
+            Dim oParams As QueryParams = moParams(lRecordID, sEntityName)
+            If bRemove Then
+                DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdCMSChangeLog WHERE EntityName=@Entity AND RecordID=@ID", oParams)
+            Else
+                oParams.AddParam("HasChanged", If(bHasChanged, -1, 0))
+                DataMethods2.glDBExecutePQ(oClientInfo, "UPDATE tdCMSChangeLog SET HasChanged=@HasChanged WHERE EntityName=@Entity AND RecordID=@ID", oParams)
+            End If
+            Return True
+        End Function
+
+        Private Shared Function moParams(ByVal lRecordID As Integer, ByVal sEntityName As String) As QueryParams
+            Dim oParams As New QueryParams("ID", lRecordID)
+            oParams.AddParam("Entity", sEntityName)
+            Return oParams
+        End Function
+    End Class
+
 End Namespace

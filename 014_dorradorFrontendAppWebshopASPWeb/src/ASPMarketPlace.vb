@@ -34,7 +34,7 @@ Public Class ASPMarketPlace
                                               "MarketShopID", _
                                               "tsMarketPlace", _
                                               "ShopID=" & lShopID & " AND Databasename='" & oClientInfo.oClientProperties.sCurrentDatabase & "'", _
-                       -1, wfWebshop)
+                       -1, wfEnumDataSources.wfDataSourceSystem)
                oNode = oXML.selectSingleNode("//Call/Params/DlgParams")
                oParamNode = oNode.selectSingleNode("chkTakePart")
                ' "0" means the owner leaves. The row is kept and only flagged TakePart=0, so the
@@ -42,7 +42,7 @@ Public Class ASPMarketPlace
                If oParamNode.text = "0" Then
                    If Not (lMarketShopID = -1) Then
                        ' Jetzt auch aus dem Verzeichnis austragen
-                       glDBUpdate(oClientInfo, "tsMarketPlace", "TakePart=0", "ShopID=" & lShopID & " AND Databasename='" & oClientInfo.oClientProperties.sCurrentDatabase & "'", wfWebshop)
+                       glDBUpdate(oClientInfo, "tsMarketPlace", "TakePart=0", "ShopID=" & lShopID & " AND Databasename='" & oClientInfo.oClientProperties.sCurrentDatabase & "'", wfEnumDataSources.wfDataSourceSystem)
                    End If
                Else
                    ' Einpflegen oder upddaten
@@ -57,7 +57,7 @@ Public Class ASPMarketPlace
                    ' An existing MarketShopID is reused so the entry keeps its ID across updates.
                    ' Only a new entry draws a fresh one.
                    If lMarketShopID = -1 Then
-                       lMarketShopID = glGetNextRecordID(oClientInfo, "tsMarketPlace", wfWebshop)
+                       lMarketShopID = glGetNextRecordID(oClientInfo, "tsMarketPlace", wfEnumDataSources.wfDataSourceSystem)
                    End If
                    ' TakePart=-1 marks the shop as listed. gsGetMarketPlace shows only such rows.
                    sSQL = "INSERT tsMarketPlace(TakePart,MarketShopID,ShopName, ShopDesc, ShopID,DatabaseName, Category) Values(-1,$1$,$2$,$3$,$4$,$5$,$6$)"
@@ -70,8 +70,8 @@ Public Class ASPMarketPlace
                    sSQL = Replace(sSQL, "$6$", gsStr2Sql(sCategory), True)
                    ' Delete and then insert acts as an upsert, leaving one row per shop ID and
                    ' database.
-                   glDBDelete(oClientInfo, "tsMarketPlace", "ShopID=" & lShopID & " AND Databasename='" & oClientInfo.oClientProperties.sCurrentDatabase & "'", wfWebshop)
-                   glDBExecute(oClientInfo, sSQL, wfWebshop)
+                   glDBDelete(oClientInfo, "tsMarketPlace", "ShopID=" & lShopID & " AND Databasename='" & oClientInfo.oClientProperties.sCurrentDatabase & "'", wfEnumDataSources.wfDataSourceSystem)
+                   glDBExecute(oClientInfo, sSQL, wfEnumDataSources.wfDataSourceSystem)
                End If
                Return True
            Catch
@@ -103,7 +103,7 @@ Public Class ASPMarketPlace
            sResult = sResult & "<Category>$4$</Category>"
            sResult = sResult & "</DlgParams>"
            lShopID = glGetDBValue(oClientInfo, "WebShopID", "tdWebShop", "IsOnline = -1", 1)
-           oRs = grsGetDBRecordset(oClientInfo, "*", "tsMarketPlace", "ShopID=" & lShopID & " AND Databasename='" & oClientInfo.oClientProperties.sCurrentDatabase & "'", "", "", wfWebshop)
+           oRs = grsGetDBRecordset(oClientInfo, "*", "tsMarketPlace", "ShopID=" & lShopID & " AND Databasename='" & oClientInfo.oClientProperties.sCurrentDatabase & "'", "", "", wfEnumDataSources.wfDataSourceSystem)
            If oRs.EOF Then
                bTakePart = False
            Else
@@ -133,7 +133,7 @@ Public Class ASPMarketPlace
                                "Databasename", _
                                "tsMarketPlace", _
                                "Shopname=" & gsStr2Sql(sShopName), _
-                               "", wfWebshop)
+                               "", wfEnumDataSources.wfDataSourceSystem)
 
        End Function
 
@@ -192,7 +192,7 @@ Public Class ASPMarketPlace
                    ' header each time the category changes.
                    sSQL = "SELECT * FROM tsMarketPlace where TakePart=-1 " & sSearch & " ORDER BY Category, ShopName"
            End Select
-           oRs = grsGetDBRecordsetDirect(oClientInfo, sSQL, wfWebshop)
+           oRs = grsGetDBRecordsetDirect(oClientInfo, sSQL, wfEnumDataSources.wfDataSourceSystem)
            oHelp.bAppend("<TABLE width=""100%"">")
            Do While Not oRs.EOF()
                ' The Shop parameter carries the database name, not the shop ID. The plain link

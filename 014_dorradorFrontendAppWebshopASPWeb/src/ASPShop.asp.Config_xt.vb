@@ -406,6 +406,13 @@ Partial Public Class ASPShopConfigMain
         wfNavigationActionsCatalogs = 4
         wfNavigationActionsForms = 5
         wfNavigationActionsBlockTexts = 6
+        ' The names the navigation dialog's export uses.
+        wfEnumNavigationActionsGeneral = wfNavigationActionsGeneral
+        wfEnumNavigationActionsGeneralExternal = wfNavigationActionsExternal
+        wfEnumNavigationActionsProducts = wfNavigationActionsProducts
+        wfEnumNavigationActionsCatalogs = wfNavigationActionsCatalogs
+        wfEnumNavigationActionsForms = wfNavigationActionsForms
+        wfEnumNavigationActionBlockTexts = wfNavigationActionsBlockTexts
     End Enum
 
 End Class

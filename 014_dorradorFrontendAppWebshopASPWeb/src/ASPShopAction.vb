@@ -517,7 +517,7 @@ Public Class ASPShopAction
                                 sKey = Mid$(sKey, Len("Attribute_") + 1)
                                 ' Only word characters are kept for the column name, e.g. key
                                 ' "Attribute_Color-Name" gives Attr_ColorName.
-                                sKey = Regex.Replace(sKey, "\W", "")
+                                sKey = System.Text.RegularExpressions.Regex.Replace(sKey, "\W", "")
                                 sTemp = sTemp & " EXISTS (Select * FROM tdAttributeValues as av WHERE  p.ProductID=av.RecordID and EntityID=2000 and Attr_" & sKey & " like " & gsStr2Sql("%" & sSearchText & "%") & ")"
                             End If
                         Next
@@ -547,7 +547,7 @@ Public Class ASPShopAction
                             End If
                             If Left$(sKey, Len("Attribute_")) = "Attribute_" Then
                                 sKey = Mid$(sKey, Len("Attribute_") + 1)
-                                sKey = Regex.Replace(sKey, "\W", "")
+                                sKey = System.Text.RegularExpressions.Regex.Replace(sKey, "\W", "")
                                 ' read db-fieldtype
                                 lDBFieldType = glGetDBValue(oItem.oClientInfo, "AttributeType", "tdAttributes", "AttributeName=" & gsStr2Sql(sKey), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
                                 Select Case lDBFieldType
@@ -606,7 +606,7 @@ Public Class ASPShopAction
                             ' is this an extended attribute?
                             If Left$(sKey, Len("Attribute_")) = "Attribute_" Then
                                 sKey = Mid$(sKey, Len("Attribute_") + 1)
-                                sKey = Regex.Replace(sKey, "\W", "")
+                                sKey = System.Text.RegularExpressions.Regex.Replace(sKey, "\W", "")
                                 sTemp = sTemp & " EXISTS (Select * FROM tdAttributeValues as av WHERE  p.ProductID=av.RecordID and EntityID=2000 and Attr_" & sKey & " like " & gsStr2Sql("%" & sSearchText & "%") & ")"
                             Else
                                 ' no; is a combobox for normal db-field

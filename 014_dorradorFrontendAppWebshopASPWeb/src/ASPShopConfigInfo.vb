@@ -89,11 +89,11 @@ Partial Public Class ASPShopConfigInfo
     ' Selects the entry by its full key: shop, type, column, row and content ID. All five values
     ' are Integers converted to text.
     strSQL = "SELECT * from " & oShopItem.sProductDetailContentTable & " where WebshopID=$1$ and Type=$2$ and ColumnID=$3$ AND RowID=$4$ AND ContentID=$5$"
-    strSQL = Replace(strSQL, "$1$", CStr(oShopItem.lShopID), , , CompareMethod.Text)
-    strSQL = Replace(strSQL, "$2$", CStr(lEntityType), , , CompareMethod.Text)
-    strSQL = Replace(strSQL, "$3$", CStr(lColumnID), , , CompareMethod.Text)
-    strSQL = Replace(strSQL, "$4$", CStr(lRowID), , , CompareMethod.Text)
-    strSQL = Replace(strSQL, "$5$", CStr(lContentID), , , CompareMethod.Text)
+    strSQL = Strings.Replace(strSQL, "$1$", CStr(oShopItem.lShopID), , , CompareMethod.Text)
+    strSQL = Strings.Replace(strSQL, "$2$", CStr(lEntityType), , , CompareMethod.Text)
+    strSQL = Strings.Replace(strSQL, "$3$", CStr(lColumnID), , , CompareMethod.Text)
+    strSQL = Strings.Replace(strSQL, "$4$", CStr(lRowID), , , CompareMethod.Text)
+    strSQL = Strings.Replace(strSQL, "$5$", CStr(lContentID), , , CompareMethod.Text)
 
 
     rs = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oShopItem.oClientInfo, strSQL)
@@ -584,112 +584,134 @@ Partial Public Class ASPShopConfigInfo
   '
   ' Date created: 03.03.05
   ''''''''''''''''''''''''''''''''''''''''''''''''''
+  ''' <summary>
+  ''' The image type of the entry's entity; 0 when the entity has no image.
+  ''' </summary>
+  Private Function mlGetImageType() As ASPWebShopEnum.wfEnumImageType
+    Dim ImgType As ASPWebShopEnum.wfEnumImageType
+    ' ImgType stays 0 when the entity maps to no image type, and it is still passed on.
+    ImgType = 0
+    Select Case Me.lEntity
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLogo
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLogo
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityHome
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeHome
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityShoppingCart
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBasket
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityAGB
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeAGB
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityWRR
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeWRR
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityNews
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeNews
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityContact
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeContact
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityHelp
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeHelp
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityInfo
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeInfo
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink1
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink1
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink2
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink2
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink3
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink3
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink4
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink4
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink5
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink5
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink6
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink6
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink7
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink7
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink8
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink8
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink9
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink9
+
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityHotTopic
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeHotTopic
+
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityFeedBack
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeFeedback
+
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild1
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild1
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild2
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild2
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild3
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild3
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild4
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild4
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild5
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild5
+
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild6
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild6
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild7
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild7
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild8
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild8
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild9
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild9
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild10
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild10
+
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityShowDetail
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeShowDetail
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityJobs
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeJobs
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityMess
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeMess
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityPress
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypePress
+
+      Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntitySearchPage
+        ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeSearchPage
+    End Select
+    ' Image types use offsets one thousand above the caption properties. Entity 2003 gives
+    ' image type 6003 but caption property 5003.
+    If Me.lEntity >= 1000 And Me.lEntity <= 1015 Then
+      ImgType = 5000 + Me.lEntity - 1000
+    End If
+    If Me.lEntity >= 2000 And Me.lEntity <= 2015 Then
+      ImgType = 6000 + Me.lEntity - 2000
+    End If
+    If Me.lEntity >= 3000 And Me.lEntity <= 3015 Then
+      ImgType = 7000 + Me.lEntity - 3000
+    End If
+    If Me.lEntity >= 4000 And Me.lEntity <= 4015 Then
+      ImgType = 8000 + Me.lEntity - 4000
+    End If
+    If Me.lEntity >= 5000 And Me.lEntity <= 5015 Then
+      ImgType = 9000 + Me.lEntity - 5000
+    End If
+    Return ImgType
+  End Function
+
+  ''' <summary>
+  ''' Reads the image path and description of every language (the counterpart of gSaveImage).
+  ''' </summary>
+  Sub gSetImage(ByVal oShopItem As ASPWebShopItem)
+    Dim ImgType As ASPWebShopEnum.wfEnumImageType = mlGetImageType()
+    Dim asInfo() As String
+    mcolImagePath = New Sys.Tools.Collection
+    For Each LangEntity As Object In oShopItem.colLanguages
+      asInfo = Split(oShopItem.oImageRef.gsGetImageInfo(oShopItem, ImgType, True, CStr(LangEntity)), ";")
+      Me.sImagePath(CStr(LangEntity)) = asInfo(0)
+      If UBound(asInfo) > 0 AndAlso asInfo(1) <> "" Then Me.sImageDesc = asInfo(1)
+    Next
+  End Sub
+
   Sub gSaveImage(ByVal oShopItem As ASPWebShopItem)
     Dim LangEntity As Object
-    Dim ImgType As ASPWebShopEnum.wfEnumImageType
+    Dim ImgType As ASPWebShopEnum.wfEnumImageType = mlGetImageType()
     Try
       ' The image type depends only on lEntity, so every language gets the same type and only the
       ' path differs. sImageDesc is shared by all languages.
       For Each LangEntity In oShopItem.colLanguages
-        ' ImgType stays 0 when the entity maps to no image type, and it is still passed on.
-        ImgType = 0
-        Select Case Me.lEntity
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLogo
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLogo
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityHome
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeHome
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityShoppingCart
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBasket
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityAGB
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeAGB
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityWRR
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeWRR
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityNews
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeNews
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityContact
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeContact
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityHelp
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeHelp
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityInfo
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeInfo
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink1
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink1
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink2
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink2
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink3
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink3
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink4
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink4
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink5
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink5
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink6
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink6
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink7
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink7
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink8
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink8
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityLink9
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeLink9
-
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityHotTopic
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeHotTopic
-
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityFeedBack
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeFeedback
-
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild1
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild1
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild2
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild2
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild3
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild3
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild4
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild4
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild5
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild5
-
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild6
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild6
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild7
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild7
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild8
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild8
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild9
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild9
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityBild10
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeBild10
-
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityShowDetail
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeShowDetail
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityJobs
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeJobs
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityMess
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeMess
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntityPress
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypePress
-
-          Case ASPWebShopEnum.wfEnumWebEntity.wfWebEntitySearchPage
-            ImgType = ASPWebShopEnum.wfEnumImageType.wfImageTypeSearchPage
-        End Select
-        ' Image types use offsets one thousand above the caption properties. Entity 2003 gives
-        ' image type 6003 but caption property 5003.
-        If Me.lEntity >= 1000 And Me.lEntity <= 1015 Then
-          ImgType = 5000 + Me.lEntity - 1000
-        End If
-        If Me.lEntity >= 2000 And Me.lEntity <= 2015 Then
-          ImgType = 6000 + Me.lEntity - 2000
-        End If
-        If Me.lEntity >= 3000 And Me.lEntity <= 3015 Then
-          ImgType = 7000 + Me.lEntity - 3000
-        End If
-        If Me.lEntity >= 4000 And Me.lEntity <= 4015 Then
-          ImgType = 8000 + Me.lEntity - 4000
-        End If
-        If Me.lEntity >= 5000 And Me.lEntity <= 5015 Then
-          ImgType = 9000 + Me.lEntity - 5000
-        End If
         ' A language without a stored path passes Nothing as its path.
         oShopItem.oImageRef.gbSetImage(oShopItem, Me.sImagePath(LangEntity), _
                                        Me.sImageDesc, ImgType, CStr(LangEntity))

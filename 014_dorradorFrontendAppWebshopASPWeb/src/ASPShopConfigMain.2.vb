@@ -93,7 +93,7 @@ Partial Public Class ASPShopConfigMain
                ' before the fraction stays. The date part follows the current culture's date
                ' format.
                If sTemplateName = "" Then
-                   sTemplateName = "Template_" & StringFunctions.Replace(Today, ".", "", True) + "_" + StringFunctions.Replace(DateTime.Now.TimeOfDay.ToString(), ":", "", True)
+                   sTemplateName = "Template_" & StringFunctions.Replace(CStr(Today), ".", "", True) + "_" + StringFunctions.Replace(DateTime.Now.TimeOfDay.ToString(), ":", "", True)
                ElseIf sTemplateName.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) >= 0 OrElse sTemplateName.Trim(" "c, "."c) = "" Then
                    ' Path separators count as invalid file name characters, so an accepted name
                    ' is always a single folder directly under C:\. Names made only of spaces and

@@ -190,13 +190,13 @@ Partial Public Class ASPShopConfigMain
 					' "_" plus the language, so entity 5 in a second language becomes
 					' "txtImage5_" followed by that language.
 					oRoot = oXML.createElement("txtImage" & i)
-					oRoot.text = oBM.image(oShopItem.sLanguageInternal)
+					oRoot.text = oBM.sImagePath(oShopItem.sLanguageInternal)
 					oSubNode.appendChild(oRoot)
 
 					For Each oLang In oShopItem.colLanguages
 						If gsCStr(oLang) <> oShopItem.sLanguageInternal Then
 							oRoot = oXML.createElement("txtImage" & i & "_" & gsCStr(oLang))
-							oRoot.text = oBM.image(oLang)
+							oRoot.text = oBM.sImagePath(oLang)
 							oSubNode.appendChild(oRoot)
 
 						End If
@@ -221,14 +221,14 @@ Partial Public Class ASPShopConfigMain
 					oSubNode.appendChild(oRoot)
 
 					oRoot = oXML.createElement("txtImage" & i)
-					oRoot.text = oBM.image(oShopItem.sLanguageInternal)
+					oRoot.text = oBM.sImagePath(oShopItem.sLanguageInternal)
 					oSubNode.appendChild(oRoot)
 
 
 					For Each oLang In oShopItem.colLanguages
 						If gsCStr(oLang) <> oShopItem.sLanguageInternal Then
 							oRoot = oXML.createElement("txtImage" & i & "_" & gsCStr(oLang))
-							oRoot.text = oBM.image(oLang)
+							oRoot.text = oBM.sImagePath(oLang)
 							oSubNode.appendChild(oRoot)
 
 						End If
@@ -258,13 +258,13 @@ Partial Public Class ASPShopConfigMain
 					oSubNode.appendChild(oRoot)
 
 					oRoot = oXML.createElement("txtImage" & i)
-					oRoot.text = oBM.image(oShopItem.sLanguageInternal)
+					oRoot.text = oBM.sImagePath(oShopItem.sLanguageInternal)
 					oSubNode.appendChild(oRoot)
 
 					For Each oLang In oShopItem.colLanguages
 						If gsCStr(oLang) <> oShopItem.sLanguageInternal Then
 							oRoot = oXML.createElement("txtImage" & i & "_" & gsCStr(oLang))
-							oRoot.text = oBM.image(oLang)
+							oRoot.text = oBM.sImagePath(oLang)
 							oSubNode.appendChild(oRoot)
 
 						End If
@@ -301,13 +301,13 @@ Partial Public Class ASPShopConfigMain
 					oSubNode.appendChild(oRoot)
 
 					oRoot = oXML.createElement("txtImage" & i)
-					oRoot.text = oBM.image(oShopItem.sLanguageInternal)
+					oRoot.text = oBM.sImagePath(oShopItem.sLanguageInternal)
 					oSubNode.appendChild(oRoot)
 
 					For Each oLang In oShopItem.colLanguages
 						If gsCStr(oLang) <> oShopItem.sLanguageInternal Then
 							oRoot = oXML.createElement("txtImage" & i & "_" & gsCStr(oLang))
-							oRoot.text = oBM.image(oLang)
+							oRoot.text = oBM.sImagePath(oLang)
 							oSubNode.appendChild(oRoot)
 
 						End If
@@ -342,13 +342,13 @@ Partial Public Class ASPShopConfigMain
 					oSubNode.appendChild(oRoot)
 
 					oRoot = oXML.createElement("txtImage" & i)
-					oRoot.text = oBM.image(oShopItem.sLanguageInternal)
+					oRoot.text = oBM.sImagePath(oShopItem.sLanguageInternal)
 					oSubNode.appendChild(oRoot)
 
 					For Each oLang In oShopItem.colLanguages
 						If gsCStr(oLang) <> oShopItem.sLanguageInternal Then
 							oRoot = oXML.createElement("txtImage" & i & "_" & gsCStr(oLang))
-							oRoot.text = oBM.image(oLang)
+							oRoot.text = oBM.sImagePath(oLang)
 							oSubNode.appendChild(oRoot)
 
 						End If
@@ -383,13 +383,13 @@ Partial Public Class ASPShopConfigMain
 					oSubNode.appendChild(oRoot)
 
 					oRoot = oXML.createElement("txtImage" & i)
-					oRoot.text = oBM.image(oShopItem.sLanguageInternal)
+					oRoot.text = oBM.sImagePath(oShopItem.sLanguageInternal)
 					oSubNode.appendChild(oRoot)
 
 					For Each oLang In oShopItem.colLanguages
 						If gsCStr(oLang) <> oShopItem.sLanguageInternal Then
 							oRoot = oXML.createElement("txtImage" & i & "_" & gsCStr(oLang))
-							oRoot.text = oBM.image(oLang)
+							oRoot.text = oBM.sImagePath(oLang)
 							oSubNode.appendChild(oRoot)
 
 						End If

@@ -460,7 +460,7 @@ Partial Public Class ASPShopConfigMain
             oNode = oXML.createElement("txtTaxClass" & CStr(rsTaxClasses.Fields("TaxID").sValue))
             ' Each tax class property ID is offset from the TaxClass base by the TaxID, e.g. TaxID
             ' 2 reads property TaxClass + 2.
-            lID = ASPWebShopProperties.eEnumProp.TaxClass + rsTaxClasses.Fields("TaxID").lValue
+            lID = ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesTextTaxClasses + rsTaxClasses.Fields("TaxID").lValue
             oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, lID)
             oDlgParamsNode.appendChild(oNode)
             oNode = Nothing
@@ -528,9 +528,9 @@ Partial Public Class ASPShopConfigMain
         oDlgParamsNode = oXML.createElement("DlgParams")
         oNode.appendChild(oDlgParamsNode)
 
-        ' Every property ID in the range from ShopAGBText to ShopReturnText1 is exported. The
-        ' order of the enum therefore decides which texts appear here.
-        For iEnumProp = ASPWebShopProperties.eEnumProp.ShopAGBText To ASPWebShopProperties.eEnumProp.ShopReturnText1
+        ' Every property ID in the range from TextErrNoAGB to TextGetDoubleMsgText (the message
+        ' texts) is exported. The order of the enum therefore decides which texts appear here.
+        For iEnumProp = ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesTextErrNoAGB To ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesTextGetDoubleMsgText
             ''Text
             oXMLTextNode = oXML.createElement("txtProp" & CStr(iEnumProp))
             ' siConfig is passed into this call and is never reset in this method. The value that
@@ -609,9 +609,9 @@ Partial Public Class ASPShopConfigMain
             oNode = Nothing
 
             oNode = oXML.createElement("txtText" & sLanguageInternal)
-            ' The text property ID is the ShopLanguage base plus the internal language ID looked
+            ' The text property ID is the TextLanguage base plus the internal language ID looked
             ' up above.
-            oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopProperties.eEnumProp.ShopLanguage + lLanguageInternal)
+            oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesTextLanguage + lLanguageInternal)
             oDlgParamsNode.appendChild(oNode)
 
             ' The stored image info is "title;description". A non-empty value must contain a ";"

@@ -112,6 +112,65 @@ Partial Public Class ASPShopConfigMain
         Return True
     End Function
 
+    ''' <summary>
+    ''' Saves one navigation action section as mbGetNavigationAction writes it: per entity of the
+    ''' range its caption, the image of every language with its description, and (outside the
+    ''' general range) its parameter; block texts also their show case, font, background and
+    ''' cellpadding.
+    ''' </summary>
+    Private Function mbSaveNavigationAction(ByVal oGeneral As XmlNode, ByVal oShopItem As ASPWebShopItem, ByVal lMode As wfEnumNavigationActions) As Boolean
+        Dim oParamsNode As XmlNode
+        Dim oNode As XmlNode
+        Dim oBM As ASPShopConfigInfo
+        Dim lFirst As Integer
+        Dim lLast As Integer
+        If oGeneral Is Nothing Then Return True
+        oParamsNode = oGeneral.selectSingleNode("DlgParams")
+        If oParamsNode Is Nothing Then Return False
+        Select Case lMode
+            Case wfEnumNavigationActions.wfNavigationActionsGeneral : lFirst = 1 : lLast = 60
+            Case wfEnumNavigationActions.wfNavigationActionsExternal : lFirst = 1000 : lLast = 1015
+            Case wfEnumNavigationActions.wfNavigationActionsProducts : lFirst = 2000 : lLast = 2015
+            Case wfEnumNavigationActions.wfNavigationActionsCatalogs : lFirst = 3000 : lLast = 3015
+            Case wfEnumNavigationActions.wfNavigationActionsForms : lFirst = 4000 : lLast = 4015
+            Case wfEnumNavigationActions.wfNavigationActionsBlockTexts : lFirst = 5000 : lLast = 5015
+        End Select
+        For i As Integer = lFirst To lLast
+            oBM = New ASPShopConfigInfo
+            oBM.lEntity = i
+            oNode = oParamsNode.selectSingleNode("txtText" & i)
+            If Not oNode Is Nothing Then
+                oBM.sText = oNode.text
+                oBM.gSavePropText(oShopItem)
+            End If
+            oNode = oParamsNode.selectSingleNode("txtDesc" & i)
+            If Not oNode Is Nothing Then oBM.sImageDesc = oNode.text
+            For Each oLang As Object In oShopItem.colLanguages
+                If gsCStr(oLang) = oShopItem.sLanguageInternal Then
+                    oNode = oParamsNode.selectSingleNode("txtImage" & i)
+                Else
+                    oNode = oParamsNode.selectSingleNode("txtImage" & i & "_" & gsCStr(oLang))
+                End If
+                If Not oNode Is Nothing Then oBM.sImagePath(gsCStr(oLang)) = oNode.text
+            Next
+            oBM.gSaveImage(oShopItem)
+            If lMode <> wfEnumNavigationActions.wfNavigationActionsGeneral Then
+                oNode = oParamsNode.selectSingleNode("txtParam" & i)
+                If Not oNode Is Nothing Then oBM.sParam = oNode.text
+                oNode = oParamsNode.selectSingleNode("cboShowCase" & i)
+                If Not oNode Is Nothing Then oBM.lShowCase = glCInt(oNode.text)
+                oBM.gSaveParam(oShopItem)
+            End If
+        Next
+        If lMode = wfEnumNavigationActions.wfNavigationActionsBlockTexts Then
+            mSaveFontInfo(oShopItem, oParamsNode, "BlockText", oShopItem.wfTagStyleBlockText)
+            mSaveBackground(oShopItem, oParamsNode, "BlockText", ASPWebShopEnum.wfEnumImageType.wfImageTypeBlockTextBackGround, oShopItem.wfTagStyleMasterBlockText)
+            oNode = oParamsNode.selectSingleNode("txtBlockTextCellpadding")
+            If Not oNode Is Nothing Then oShopItem.oProp.gbSetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesTextBlockCellpadding, oNode.text)
+        End If
+        Return True
+    End Function
+
     Private Function mbSaveNavigationDesign(ByVal oGeneral As XmlNode, ByVal oShopItem As ASPWebShopItem) As Boolean
         Dim bValue As Boolean
         Dim iFirstColumn As Integer

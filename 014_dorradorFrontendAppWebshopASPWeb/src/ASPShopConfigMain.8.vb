@@ -20,11 +20,11 @@ Partial Public Class ASPShopConfigMain
     ''' when oGeneral is Nothing, because the final Return replaces the value assigned inside the
     ''' loop.
     ''' </summary>
-    Private Function mbSaveProducts(ByVal oGeneral As Xml.XmlNode, ByVal oShopItem As ASPWebShopItem) As Boolean
+    Private Function mbSaveProducts(ByVal oGeneral As Sys.Xml.XmlNode, ByVal oShopItem As ASPWebShopItem) As Boolean
         Dim lAddContent As Integer
         Dim lAddRow As Integer
-        Dim oDlgInfo As Xml.XmlNode
-        Dim oList As Xml.XmlNode
+        Dim oDlgInfo As Sys.Xml.XmlNode
+        Dim oList As Sys.Xml.XmlNode
         Dim lCount As Integer
         Dim oContentInfo As ASPShopConfigInfo
         Dim oInfo As ASPShopConfigInfo
@@ -249,10 +249,10 @@ Partial Public Class ASPShopConfigMain
     ''' Saves the product detail page's fonts, buttons, background, template layout, additional info
     ''' blocks and image size. It always returns True.
     ''' </summary>
-    Private Function mbSaveProductDetails(ByVal oGeneral As Xml.XmlNode, ByVal oShopItem As ASPWebShopItem) As Boolean
-        Dim oDlgInfo As Xml.XmlNode
-        Dim oList As Xml.XmlNode
-        Dim oDoc As Xml.XmlDocument
+    Private Function mbSaveProductDetails(ByVal oGeneral As Sys.Xml.XmlNode, ByVal oShopItem As ASPWebShopItem) As Boolean
+        Dim oDlgInfo As Sys.Xml.XmlNode
+        Dim oList As Sys.Xml.XmlNode
+        Dim oDoc As Sys.Xml.XmlDocument
         Dim sTemplatePath As String
         Dim lEditionID As Integer
 
@@ -277,7 +277,7 @@ Partial Public Class ASPShopConfigMain
             ' selection stores the empty name but leaves the old layout entries in place.
             If (oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesTemplateProduct, lEditionID, False) <> oList.text) Then
                 If (oList.text <> "") Then
-                    oDoc = New Xml.XmlDocument
+                    oDoc = New Sys.Xml.XmlDocument
                     oList = oDlgInfo.selectSingleNode("txtRootPath")
                     oDoc.load(msTemplateFile(Replace(oList.text, "/", "\", True), sTemplatePath))
                     oList = oDoc.selectSingleNode("//Param")
@@ -314,13 +314,13 @@ Partial Public Class ASPShopConfigMain
     ''' Saves the business-customer login page's font, background, template layout and per-language
     ''' logo. It always returns True.
     ''' </summary>
-    Private Function mbSaveB2BLoginPage(ByVal oB2BLoginPage As Xml.XmlNode, ByVal oShopItem As ASPWebShopItem) As Boolean
-        Dim oDlgInfo As Xml.XmlNode
-        Dim oList As Xml.XmlNode
-        Dim oDoc As Xml.XmlDocument
+    Private Function mbSaveB2BLoginPage(ByVal oB2BLoginPage As Sys.Xml.XmlNode, ByVal oShopItem As ASPWebShopItem) As Boolean
+        Dim oDlgInfo As Sys.Xml.XmlNode
+        Dim oList As Sys.Xml.XmlNode
+        Dim oDoc As Sys.Xml.XmlDocument
         Dim sTemplatePath As String
         Dim oLang As Object
-        Dim oListLang As Xml.XmlNode
+        Dim oListLang As Sys.Xml.XmlNode
 
         If Not (oB2BLoginPage Is Nothing) Then
 
@@ -338,7 +338,7 @@ Partial Public Class ASPShopConfigMain
             ' Unlike the product detail page, the login page layout is reloaded from the template
             ' on every save that has a template selected.
             If (oList.text <> "") Then
-                oDoc = New Xml.XmlDocument
+                oDoc = New Sys.Xml.XmlDocument
                 oList = oDlgInfo.selectSingleNode("txtRootPath")
                 oDoc.load(msTemplateFile(oList.text, sTemplatePath))
                 oList = oDoc.selectSingleNode("//Param")
@@ -395,9 +395,9 @@ Partial Public Class ASPShopConfigMain
     ''' Content, RowTags, ColumnTags, NewRow and NewColumn. A missing node, or text that CInt or
     ''' CBool cannot convert, throws inside the loop.
     ''' </summary>
-    Private Function mbSaveContentStyle(ByVal oShopItem As ASPWebShopItem, ByVal oContent As Xml.XmlNode, ByVal lContentType As ASPWebShopEnum.wfEnumEntityType) As Boolean
+    Private Function mbSaveContentStyle(ByVal oShopItem As ASPWebShopItem, ByVal oContent As Sys.Xml.XmlNode, ByVal lContentType As ASPWebShopEnum.wfEnumEntityType) As Boolean
         Dim oInfo As New ASPShopConfigInfo
-        Dim oList As Xml.XmlNode
+        Dim oList As Sys.Xml.XmlNode
 
         oInfo.lType = lContentType
         oInfo.lShopID = oShopItem.lShopID

@@ -681,7 +681,7 @@ Public Class ASPWebShopAddress
                 End If
                 ' Attributes
                 bHideAddrRow = bPayStep
-                For Each oAttrib In oItem.oAddressInfo.colAttrib(oItem)
+                For Each oAttrib In oItem.oAddressInfo.colAttributes(oItem)
                     If oAttrib.bOrderAttrib Then
                         bPayStep = False
                     Else

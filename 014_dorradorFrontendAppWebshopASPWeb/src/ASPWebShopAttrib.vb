@@ -18,6 +18,34 @@ Public Class ASPWebShopAttrib
 		wfAttributeTypesBoolean = 4
 		wfAttributeTypesList = 5
 		wfAttributeTypesWebAddress = 6
+		wfAttributeTypesTextLong = 7
+		wfAttributeTypesTextLongEdit = 8
+		wfAttributeTypesEntityReference = 9
+		wfAttributeTypesUser = 10
+		' The names the callers use for the types above (times count as dates).
+		wfString = wfAttributeTypesText
+		atText = wfAttributeTypesText
+		wfAttributeTypetext = wfAttributeTypesText
+		wfFloat = wfAttributeTypesDescimal
+		wfLong = wfAttributeTypesNumber
+		atNumber = wfAttributeTypesNumber
+		wfAttributeTypeNumberGT = wfAttributeTypesNumber
+		wfDate = wfAttributeTypesDate
+		atDate = wfAttributeTypesDate
+		atTime = wfAttributeTypesDate
+		atTimestamp = wfAttributeTypesDate
+		wfAttributeTypeDateGT = wfAttributeTypesDate
+		wfBool = wfAttributeTypesBoolean
+		atBoolean = wfAttributeTypesBoolean
+		wfAttributeTypebool = wfAttributeTypesBoolean
+		wfTypeBool = wfAttributeTypesBoolean
+		atList = wfAttributeTypesList
+		wfTypeList = wfAttributeTypesList
+		wfAttributeTypeCollection = wfAttributeTypesList
+		wfLink = wfAttributeTypesWebAddress
+		wfText = wfAttributeTypesTextLong
+		wfAttributeTypeObjectCollection = wfAttributeTypesEntityReference
+		wfAttributeTypeUser = wfAttributeTypesUser
 	End Enum
 
 End Class

@@ -28,7 +28,7 @@ Public Class ASPWebShopB2B
             Select Case sB2BLoginMode
                 Case gsCStr(wfEnumB2BLoginMode.wfB2BLoginModeExpected)
                     'Customer must be recognized via Webshop Login
-                    sB2BLoginNumber = gsCStr(oItem.oClientInfo.gvntGetClientValue(.wfClientValueLoginInfo, ""))
+                    sB2BLoginNumber = gsCStr(ClientValues.gvntGetClientValue(oItem.oClientInfo, .wfClientValueLoginInfo, ""))
                     'Have we a customer login set already?
                     If sB2BLoginNumber = "" Then
                         bOK = mbCheckLogin(oItem, sB2BLoginMode)
@@ -44,9 +44,9 @@ Public Class ASPWebShopB2B
                         gbLoginOK = True
                         ' unsauber ohne LastCustomerID
                         .bIsB2BLogin = True
-                        .lCustomerID = glCInt(oItem.oClientInfo.gvntGetClientValue(.wfClientValueCustomerID))
-                        .bIsReadOnlyAccount = oItem.oClientInfo.gvntGetClientValue(.wfClientValueReadOnlyAccount, 0)
-                        .lRepresentativeID = glCInt(oItem.oClientInfo.gvntGetClientValue(.wfClientValueRepresentativeID))
+                        .lCustomerID = glCInt(ClientValues.gvntGetClientValue(oItem.oClientInfo, .wfClientValueCustomerID))
+                        .bIsReadOnlyAccount = ClientValues.gvntGetClientValue(oItem.oClientInfo, .wfClientValueReadOnlyAccount, 0)
+                        .lRepresentativeID = glCInt(ClientValues.gvntGetClientValue(oItem.oClientInfo, .wfClientValueRepresentativeID))
                         rs = grsGetDBRecordset(oItem.oClientInfo, "CurrencyUnit,PriceType,TaxEUCountry,Taxation,CurrSign,CurrDecimals,Country", "tdCustomers inner join tdCurrencies on CurrencyUnit=currunit" & _
                                                " INNER JOIN tdAddresses ON tdAddresses.AddressID =tdCustomers.AddressID", "customerID=" & oItem.lCustomerID, , , wfEnumDataSources.wfDataSourceData)
                         .sCustomerCurrUnit = rs.Fields("CurrencyUnit").sValue
@@ -195,21 +195,21 @@ Public Class ASPWebShopB2B
     End Function
     '
     Public Shared Function gbRunLogoff(ByVal oItem As ASPWebShopItem) As Boolean
-        Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValueProducts)
-        Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValueLoginInfo)
-        Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValueCustomerID)
-        Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValueReadOnlyAccount)
-        Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValueRepresentativeID)
+        Call ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValueProducts)
+        Call ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValueLoginInfo)
+        Call ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValueCustomerID)
+        Call ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValueReadOnlyAccount)
+        Call ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValueRepresentativeID)
         ' Loginpreise löschen damit sie vom WebEngine neu gesetzt werden kann
-        Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValuePriceListID)
-        Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValuePaymentType)
+        Call ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValuePriceListID)
+        Call ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValuePaymentType)
         ' Address löschen
-        Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValueAddress)
-        Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValueAddressShipping)
+        Call ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValueAddress)
+        Call ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValueAddressShipping)
 
-        Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValueCustomerCountry)
+        Call ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValueCustomerCountry)
         ' Payment Info
-        Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValuePayment)
+        Call ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValuePayment)
 
         Dim sSQL As String
         sSQL = "Insert Into tsWebshopLog(ClientID,LoginDate,WebshopID) Values('$1$',$2$,$3$)"
@@ -241,13 +241,13 @@ Public Class ASPWebShopB2B
             Case wfEnumB2BLoginMode.wfB2BLoginModeOptional
                 'Customer can or cannot login with his login
                 'information to see his personal prices
-                sLoginInfo = gsCStr(oItem.oClientInfo.gvntGetClientValue(oItem.wfClientValueLoginInfo, ""))
+                sLoginInfo = gsCStr(ClientValues.gvntGetClientValue(oItem.oClientInfo, oItem.wfClientValueLoginInfo, ""))
                 'Parameter holen
                 On Error Resume Next 'Notwendig wenn Parameter im Modus Optional
                 oFormParam = oItem.colFormParameter(oItem.wfB2BLogin)
                 On Error GoTo 0
                 ' Depot: Kennwort und Kundennummer bleiben über Logouts gespeichert. Deshalb werden auch passende Parameter mit optionalem Logon geprüft!
-                If Not oFormParam Is Nothing Or (sLoginInfo = "" And oItem.oClientInfo.glGetClientValue(oItem.wfClientValueCustomerID, 0) <> 0) Then
+                If Not oFormParam Is Nothing Or (sLoginInfo = "" And ClientValues.glGetClientValue(oItem.oClientInfo, oItem.wfClientValueCustomerID, 0) <> 0) Then
                     bCheckLoginOK = oItem.oModulationB2BLogin.gbCheckLoginOptional(oItem)
                     If bCheckLoginOK Then
                         bIsB2BLogin = True
@@ -255,11 +255,11 @@ Public Class ASPWebShopB2B
                 Else
                     'Kunde ist bereits angemeldet (Gespeicherter Clientvalue ist benutzen)
                     bCheckLoginOK = True
-                    oItem.lCustomerID = glCInt(oItem.oClientInfo.gvntGetClientValue(oItem.wfClientValueCustomerID, 0))
-                    oItem.bIsReadOnlyAccount = oItem.oClientInfo.gvntGetClientValue(oItem.wfClientValueReadOnlyAccount, 0)
-                    oItem.lRepresentativeID = glCInt(oItem.oClientInfo.gvntGetClientValue(oItem.wfClientValueRepresentativeID, 0))
+                    oItem.lCustomerID = glCInt(ClientValues.gvntGetClientValue(oItem.oClientInfo, oItem.wfClientValueCustomerID, 0))
+                    oItem.bIsReadOnlyAccount = ClientValues.gvntGetClientValue(oItem.oClientInfo, oItem.wfClientValueReadOnlyAccount, 0)
+                    oItem.lRepresentativeID = glCInt(ClientValues.gvntGetClientValue(oItem.oClientInfo, oItem.wfClientValueRepresentativeID, 0))
 
-                    oItem.sCustomerCountry = oItem.oClientInfo.gsGetClientValue(oItem.wfClientValueCustomerCountry, "")
+                    oItem.sCustomerCountry = ClientValues.gsGetClientValue(oItem.oClientInfo, oItem.wfClientValueCustomerCountry, "")
                 End If
         End Select
         'Event nach Login
@@ -276,7 +276,7 @@ Public Class ASPWebShopB2B
             oItem.bIsB2BLogin = True
             ' Check ob customer NOCH eWebshopZugriff hat
             If Not gbDBExists(oItem.oClientInfo, "customerID", "tdWebshopCustomers", "customerID=" & oItem.lCustomerID, wfEnumDataSources.wfDataSourceData) Then
-                Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValueLoginInfo)
+                Call ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValueLoginInfo)
                 oItem.sErrMessage = gsTranslateUserLanguage(oItem.oClientInfo, "Die Anmeldeinformationen sind nicht gültig! Bitte wenden Sie sich an den Shop-Betreiber.", oItem.sLanguage)
                 mbCheckLogin = False
                 Exit Function
@@ -298,12 +298,12 @@ Public Class ASPWebShopB2B
                 oItem.oPaymentInfo.gSavePayment(oItem)
             End If
             rs = Nothing
-            Call oItem.oClientInfo.gbSetClientValue(oItem.wfClientValueCustomerCountry, oItem.sCustomerCountry)
-            Call oItem.oClientInfo.gbSetClientValue(oItem.wfClientValueCustomerID, oItem.lCustomerID)
-            Call oItem.oClientInfo.gbSetClientValue(oItem.wfClientValueReadOnlyAccount, CInt(oItem.bIsReadOnlyAccount))
-            Call oItem.oClientInfo.gbSetClientValue(oItem.wfClientValueRepresentativeID, oItem.lRepresentativeID)
+            Call ClientValues.gbSetClientValue(oItem.oClientInfo, oItem.wfClientValueCustomerCountry, oItem.sCustomerCountry)
+            Call ClientValues.gbSetClientValue(oItem.oClientInfo, oItem.wfClientValueCustomerID, oItem.lCustomerID)
+            Call ClientValues.gbSetClientValue(oItem.oClientInfo, oItem.wfClientValueReadOnlyAccount, CInt(oItem.bIsReadOnlyAccount))
+            Call ClientValues.gbSetClientValue(oItem.oClientInfo, oItem.wfClientValueRepresentativeID, oItem.lRepresentativeID)
             ' Preise neu berechnen wenn sich der Steuercustomer ändert
-            Call oItem.oClientInfo.gbClearClientValue(oItem.wfClientValueChangeTax)
+            Call ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValueChangeTax)
             ' Einfach in die Tabelle update. S' ist uns jetzt total egal, ob das ein Pseudo-Customer ist
 
             sSQL = "Update tsWebshopLog set CustomerID=$1$ Where ClientID = '$2$' and CustomerID = 0"

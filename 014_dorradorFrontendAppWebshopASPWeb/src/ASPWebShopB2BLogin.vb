@@ -33,7 +33,7 @@ Public Class ASPWebShopB2BLogin
         Dim sCustomerNumber As String = ""
         sStyle = "Class=""" & oItem.wfStyleLinkList & """ "
         ' Hinweistext Anmelden
-        sCustomerNumber = gsCStr(oItem.oClientInfo.gvntGetClientValue(oItem.wfClientValueLoginInfo, ""))
+        sCustomerNumber = gsCStr(ClientValues.gvntGetClientValue(oItem.oClientInfo, oItem.wfClientValueLoginInfo, ""))
         If sCustomerNumber = "" Then
             'Neu anmelden
             sBuffer = msGetB2BLogin(oItem)

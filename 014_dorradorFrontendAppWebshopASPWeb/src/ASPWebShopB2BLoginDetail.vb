@@ -21,26 +21,26 @@ Public Class ASPWebShopB2BLoginDetail
 
       Dim oFast As New Sys.Tools.FastString
 
-      oFast.bAppend("<TABLE width=""100%"" height=""100%"" CELLSPACING=""0"" CELLPADDING=""0"" BORDER=" & oItem.sDebugBorder & ">" & Sys.Tools.vbCrLf())
-      oFast.bAppend("<TR>" & Sys.Tools.vbCrLf())
+      oFast.bAppend("<TABLE width=""100%"" height=""100%"" CELLSPACING=""0"" CELLPADDING=""0"" BORDER=" & oItem.sDebugBorder & ">" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("<TR>" & Sys.Tools.StringFunctions.vbCrLf())
       ' The narrow 2% cells on each side act as margins around the 96% content cell.
-      oFast.bAppend("<TD Class=""" & oItem.wfStyleDetailB2BLoginDetail & """ width=""2%"">" & Sys.Tools.vbCrLf())
-      oFast.bAppend("</TD>" & Sys.Tools.vbCrLf())
-      oFast.bAppend("<TD  Class=""" & oItem.wfStyleDetailB2BLoginDetail & """  width=""96%"">" & Sys.Tools.vbCrLf())
-      oFast.bAppend("<TABLE width=""100%"" CELLSPACING=""0"" CELLPADDING=""0"">" & Sys.Tools.vbCrLf())
-      oFast.bAppend(msGetB2BLogin(oItem) & Sys.Tools.vbCrLf())
-      oFast.bAppend("</TABLE>" & Sys.Tools.vbCrLf())
-      oFast.bAppend("</TD>" & Sys.Tools.vbCrLf())
-      oFast.bAppend("<TD  Class=""" & oItem.wfStyleDetailB2BLoginDetail & """  width=""2%"">" & Sys.Tools.vbCrLf())
-      oFast.bAppend("</TD>" & Sys.Tools.vbCrLf())
-      oFast.bAppend("</TR>" & Sys.Tools.vbCrLf())
-      oFast.bAppend("<TR> " & Sys.Tools.vbCrLf())
+      oFast.bAppend("<TD Class=""" & oItem.wfStyleDetailB2BLoginDetail & """ width=""2%"">" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("</TD>" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("<TD  Class=""" & oItem.wfStyleDetailB2BLoginDetail & """  width=""96%"">" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("<TABLE width=""100%"" CELLSPACING=""0"" CELLPADDING=""0"">" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend(msGetB2BLogin(oItem) & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("</TABLE>" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("</TD>" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("<TD  Class=""" & oItem.wfStyleDetailB2BLoginDetail & """  width=""2%"">" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("</TD>" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("</TR>" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("<TR> " & Sys.Tools.StringFunctions.vbCrLf())
       ' This filler row spans all three columns and takes the remaining height, so the login
       ' content stays at the top of the cell.
-      oFast.bAppend("<TD colspan=""3"" height=""100%"">" & Sys.Tools.vbCrLf())
-      oFast.bAppend("</TD>" & Sys.Tools.vbCrLf())
-      oFast.bAppend("</TR>" & Sys.Tools.vbCrLf())
-      oFast.bAppend("</TABLE>" & Sys.Tools.vbCrLf())
+      oFast.bAppend("<TD colspan=""3"" height=""100%"">" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("</TD>" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("</TR>" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("</TABLE>" & Sys.Tools.StringFunctions.vbCrLf())
 
       msGetB2BLoginDetail = oFast.sString
 
@@ -55,9 +55,9 @@ Public Class ASPWebShopB2BLoginDetail
       oFast.bAppend("<TR>")
       oFast.bAppend("<TD width=""100%"">")
       ' sWidth is always empty here, so the table width comes only from WIDTH="100%".
-      oFast.bAppend("<TABLE BORDER=" & oItem.sDebugBorder & " CELLSPACING=""1"" CELLPADDING=""0"" WIDTH=""100%"" " & sWidth & " >" & Sys.Tools.vbCrLf())
-      oFast.bAppend(msGetLinks(oItem) & Sys.Tools.vbCrLf())
-      oFast.bAppend("</TABLE>" & Sys.Tools.vbCrLf())
+      oFast.bAppend("<TABLE BORDER=" & oItem.sDebugBorder & " CELLSPACING=""1"" CELLPADDING=""0"" WIDTH=""100%"" " & sWidth & " >" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend(msGetLinks(oItem) & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("</TABLE>" & Sys.Tools.StringFunctions.vbCrLf())
       oFast.bAppend("</TD>")
       oFast.bAppend("</TR>")
 
@@ -83,8 +83,8 @@ Public Class ASPWebShopB2BLoginDetail
 
       ' Only numeric values (shop ID and enum value) are put into the SQL text.
       sSQL = "SELECT * from tdWebshopContent where WebshopID=$1$ and Type=$2$ order by ColumnID,RowID"
-      sSQL = Sys.Tools.Replace(sSQL, "$1$", Sys.Tools.gsCStr(oItem.lShopID))
-      sSQL = Sys.Tools.Replace(sSQL, "$2$", Sys.Tools.gsCStr(ASPWebShopEnum.wfEnumEntityType.wfEntityTypeDetailB2BLogin))
+      sSQL = Sys.Tools.StringFunctions.Replace(sSQL, "$1$", Sys.Tools.DataTypeFunctions.gsCStr(oItem.lShopID))
+      sSQL = Sys.Tools.StringFunctions.Replace(sSQL, "$2$", Sys.Tools.DataTypeFunctions.gsCStr(ASPWebShopEnum.wfEnumEntityType.wfEntityTypeDetailB2BLogin))
 
       ' A fresh address object is built on every render, and the read-only flag is set before
       ' gReadCustomer runs. The address placeholders below read their values from this object.
@@ -95,9 +95,9 @@ Public Class ASPWebShopB2BLoginDetail
 
       sStyle = " Class=""" & oItem.wfStyleDetailB2BLoginDetail & """ "
 
-      oFast.bAppend("<TR>" & Sys.Tools.vbCrLf())
-      oFast.bAppend("<TD  " & sStyle & " width=""100%"" >" & Sys.Tools.vbCrLf())
-      oFast.bAppend("<TABLE BORDER=" & oItem.sDebugBorder & " width=""100%"">" & Sys.Tools.vbCrLf())
+      oFast.bAppend("<TR>" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("<TD  " & sStyle & " width=""100%"" >" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("<TABLE BORDER=" & oItem.sDebugBorder & " width=""100%"">" & Sys.Tools.StringFunctions.vbCrLf())
 
       oRs = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oItem.oClientInfo, sSQL)
 
@@ -110,7 +110,7 @@ Public Class ASPWebShopB2BLoginDetail
          ' Content holding any "$" counts as a placeholder template and is left untranslated. Only
          ' plain text records go through the user-language dictionary, so the HTML inserted below
          ' is never translated.
-         If Sys.Tools.InStr(1, sTextPart, "$") = 0 Then
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$") = 0 Then
             sTextPart = Sys.Main.Dictionary.gsTranslateUserLanguage(oItem.oClientInfo, sTextPart, oItem.sLanguage)
          End If
 
@@ -118,33 +118,33 @@ Public Class ASPWebShopB2BLoginDetail
          sRowTags = oRs.Fields("RowTags").sValue
 
          sWhere = "ColumnID=$1$ and RowID=$2$ and Type=6 and WebShopID=$3$"
-         sWhere = Sys.Tools.Replace(sWhere, "$1$", oRs.Fields("ColumnID").sValue)
-         sWhere = Sys.Tools.Replace(sWhere, "$2$", oRs.Fields("RowID").sValue)
-         sWhere = Sys.Tools.Replace(sWhere, "$3$", Sys.Tools.gsCStr(oItem.lShopID))
+         sWhere = Sys.Tools.StringFunctions.Replace(sWhere, "$1$", oRs.Fields("ColumnID").sValue)
+         sWhere = Sys.Tools.StringFunctions.Replace(sWhere, "$2$", oRs.Fields("RowID").sValue)
+         sWhere = Sys.Tools.StringFunctions.Replace(sWhere, "$3$", Sys.Tools.DataTypeFunctions.gsCStr(oItem.lShopID))
 
          ' lprevCol starts at 0, so the first record never closes a column. On each later ColumnID
          ' change the open row, inner table and cell are closed, and a new cell with this record's
          ' ColumnTags is opened.
          If oRs.Fields("ColumnID").lValue <> lprevCol And lprevCol <> 0 Then
-            oFast.bAppend("</TR>" & Sys.Tools.vbCrLf())
-            oFast.bAppend("</TABLE></TD>" & Sys.Tools.vbCrLf())
+            oFast.bAppend("</TR>" & Sys.Tools.StringFunctions.vbCrLf())
+            oFast.bAppend("</TABLE></TD>" & Sys.Tools.StringFunctions.vbCrLf())
             ' sWidth is never assigned anything but "", so column cells get their width only from
             ' ColumnTags.
-            oFast.bAppend("<TD " & sStyle & " " & sWidth & " " & sColumnTags & ">" & Sys.Tools.vbCrLf())
-            oFast.bAppend("<TABLE BORDER=" & oItem.sDebugBorder & " width=""100%"">" & Sys.Tools.vbCrLf())
+            oFast.bAppend("<TD " & sStyle & " " & sWidth & " " & sColumnTags & ">" & Sys.Tools.StringFunctions.vbCrLf())
+            oFast.bAppend("<TABLE BORDER=" & oItem.sDebugBorder & " width=""100%"">" & Sys.Tools.StringFunctions.vbCrLf())
          End If
 
          ' A row is closed first only when the record stays in the same column. After a column
          ' switch, the block above has already closed the previous row.
          If oRs.Fields("NewRow").lValue = True Then
             If lprevCol = oRs.Fields("ColumnID").lValue Then
-               oFast.bAppend("</TR>" & Sys.Tools.vbCrLf())
+               oFast.bAppend("</TR>" & Sys.Tools.StringFunctions.vbCrLf())
             End If
-            oFast.bAppend("<TR " & sRowTags & ">" & Sys.Tools.vbCrLf())
+            oFast.bAppend("<TR " & sRowTags & ">" & Sys.Tools.StringFunctions.vbCrLf())
          End If
 
          If oRs.Fields("NewColumn").bValue = True Then
-            oFast.bAppend("<TD " & sStyle & " " & sWidth & " " & sColumnTags & ">" & Sys.Tools.vbCrLf())
+            oFast.bAppend("<TD " & sStyle & " " & sWidth & " " & sColumnTags & ">" & Sys.Tools.StringFunctions.vbCrLf())
          End If
 
          lprevCol = oRs.Fields("ColumnID").lValue
@@ -152,111 +152,111 @@ Public Class ASPWebShopB2BLoginDetail
          ' $30101$ to $30115$ each become an input whose size and maxlength equal the last two
          ' digits. For example, $30108$ gives size="8" maxlength="8". All of them share the name
          ' wfB2BLoginInput.
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30101 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30101 & "$", msGetInputCode(oItem, 1), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30101 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30101 & "$", msGetInputCode(oItem, 1), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30102 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30102 & "$", msGetInputCode(oItem, 2), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30102 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30102 & "$", msGetInputCode(oItem, 2), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30103 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30103 & "$", msGetInputCode(oItem, 3), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30103 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30103 & "$", msGetInputCode(oItem, 3), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30104 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30104 & "$", msGetInputCode(oItem, 4), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30104 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30104 & "$", msGetInputCode(oItem, 4), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30105 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30105 & "$", msGetInputCode(oItem, 5), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30105 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30105 & "$", msGetInputCode(oItem, 5), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30106 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30106 & "$", msGetInputCode(oItem, 6), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30106 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30106 & "$", msGetInputCode(oItem, 6), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30107 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30107 & "$", msGetInputCode(oItem, 7), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30107 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30107 & "$", msGetInputCode(oItem, 7), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30108 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30108 & "$", msGetInputCode(oItem, 8), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30108 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30108 & "$", msGetInputCode(oItem, 8), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30109 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30109 & "$", msGetInputCode(oItem, 9), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30109 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30109 & "$", msGetInputCode(oItem, 9), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30110 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30110 & "$", msGetInputCode(oItem, 10), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30110 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30110 & "$", msGetInputCode(oItem, 10), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30111 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30111 & "$", msGetInputCode(oItem, 11), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30111 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30111 & "$", msGetInputCode(oItem, 11), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30112 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30112 & "$", msGetInputCode(oItem, 12), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30112 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30112 & "$", msGetInputCode(oItem, 12), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30113 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30113 & "$", msGetInputCode(oItem, 13), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30113 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30113 & "$", msGetInputCode(oItem, 13), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30114 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30114 & "$", msGetInputCode(oItem, 14), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30114 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30114 & "$", msGetInputCode(oItem, 14), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 30115 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 30115 & "$", msGetInputCode(oItem, 15), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 30115 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 30115 & "$", msGetInputCode(oItem, 15), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 302 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 302 & "$", msGetSubmitButton(oItem), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 302 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 302 & "$", msGetSubmitButton(oItem), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 303 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 303 & "$", msGetErrorText(oItem), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 303 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 303 & "$", msGetErrorText(oItem), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 304 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 304 & "$", msGetLogo(oItem), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 304 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 304 & "$", msGetLogo(oItem), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 305 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 305 & "$", msGetCustomer(oItem), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 305 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 305 & "$", msGetCustomer(oItem), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 306 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 306 & "$", msGetPWD(oItem), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 306 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 306 & "$", msGetPWD(oItem), False)
          End If
 
-         If Sys.Tools.InStr(1, sTextPart, "$" & 307 & "$", vbTextCompare) > 0 Then
-            sTextPart = Sys.Tools.Replace(sTextPart, "$" & 307 & "$", msGetPWDButton(oItem), vbTextCompare)
+         If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & 307 & "$", False) > 0 Then
+            sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & 307 & "$", msGetPWDButton(oItem), False)
          End If
 
          ' $350$ to $361$ map to the address fields in msGetAddressCode. A number with no Case
          ' there is replaced by an empty string.
          For lID = 350 To 361
-            If Sys.Tools.InStr(1, sTextPart, "$" & lID & "$", vbTextCompare) > 0 Then
-               sTextPart = Sys.Tools.Replace(sTextPart, "$" & lID & "$", msGetAddressCode(oItem, lID), vbTextCompare)
+            If Sys.Tools.StringFunctions.InStr(1, sTextPart, "$" & lID & "$", False) > 0 Then
+               sTextPart = Sys.Tools.StringFunctions.Replace(sTextPart, "$" & lID & "$", msGetAddressCode(oItem, lID), False)
             End If
          Next
 
          ' Every record closes a cell after its text, whether or not NewColumn opened one for it.
-         oFast.bAppend(sTextPart & Sys.Tools.vbCrLf())
+         oFast.bAppend(sTextPart & Sys.Tools.StringFunctions.vbCrLf())
 
-         oFast.bAppend("</TD>" & Sys.Tools.vbCrLf())
+         oFast.bAppend("</TD>" & Sys.Tools.StringFunctions.vbCrLf())
          oRs.MoveNext()
 
       Loop
 
       ' These lines close the last row, the inner table and the cell opened before the loop.
-      oFast.bAppend("</TR>" & Sys.Tools.vbCrLf())
-      oFast.bAppend("</TABLE></TD>" & Sys.Tools.vbCrLf())
+      oFast.bAppend("</TR>" & Sys.Tools.StringFunctions.vbCrLf())
+      oFast.bAppend("</TABLE></TD>" & Sys.Tools.StringFunctions.vbCrLf())
 
-      oFast.bAppend(" </TR>" & Sys.Tools.vbCrLf())
+      oFast.bAppend(" </TR>" & Sys.Tools.StringFunctions.vbCrLf())
       msGetLinks = oFast.sString
 
    End Function
@@ -281,14 +281,14 @@ Public Class ASPWebShopB2BLoginDetail
       ' The image info is split at ";" and index 1 is read, so the value must contain at least one
       ' ";". An empty source part means no image is set, and a text submit button is built
       ' instead.
-      sSRC = Sys.Tools.Split(sButton, ";")(0)
-      sID = Sys.Tools.Split(sButton, ";")(1)
+      sSRC = Sys.Tools.StringFunctions.Split(sButton, ";")(0)
+      sID = Sys.Tools.StringFunctions.Split(sButton, ";")(1)
 
 
       If sSRC <> "" Then
          sRetButton = "<INPUT type=""Image"" Name=""$1$"" Src=""$2$""></INPUT>"
-         sRetButton = Sys.Tools.Replace(sRetButton, "$1$", oItem.wfB2BLogin, vbTextCompare)
-         sRetButton = Sys.Tools.Replace(sRetButton, "$2$", sSRC, vbTextCompare)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$1$", oItem.wfB2BLogin, False)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$2$", sSRC, False)
       Else
 
          Dim sValue As String
@@ -304,8 +304,8 @@ Public Class ASPWebShopB2BLoginDetail
          ' value placed in an attribute in this class.
          sValue = oItem.gsConvertInputValue(sValue)
          sRetButton = "<INPUT type=""Submit"" Name=""$1$"" value=""$2$""></INPUT>"
-         sRetButton = Sys.Tools.Replace(sRetButton, "$1$", oItem.wfB2BLogin, vbTextCompare)
-         sRetButton = Sys.Tools.Replace(sRetButton, "$2$", sValue, vbTextCompare)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$1$", oItem.wfB2BLogin, False)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$2$", sValue, False)
 
       End If
 
@@ -322,13 +322,13 @@ Public Class ASPWebShopB2BLoginDetail
 
       Dim sButton As String = oItem.oImageRef.gsGetImageInfo(oItem, ASPWebShopEnum.wfEnumImageType.wfImageTypeB2BGetPWD)
 
-      sSRC = Sys.Tools.Split(sButton, ";")(0)
-      sID = Sys.Tools.Split(sButton, ";")(1)
+      sSRC = Sys.Tools.StringFunctions.Split(sButton, ";")(0)
+      sID = Sys.Tools.StringFunctions.Split(sButton, ";")(1)
 
       If sSRC <> "" Then
          sRetButton = "<INPUT type=""Image"" Name=""$1$"" Src=""$2$""></INPUT>"
-         sRetButton = Sys.Tools.Replace(sRetButton, "$1$", oItem.wfB2BGetPWD, vbTextCompare)
-         sRetButton = Sys.Tools.Replace(sRetButton, "$2$", sSRC, vbTextCompare)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$1$", oItem.wfB2BGetPWD, False)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$2$", sSRC, False)
       Else
 
          Dim sValue As String
@@ -342,9 +342,9 @@ Public Class ASPWebShopB2BLoginDetail
          ' Unlike the login button, the text variants of the password and create-read-only buttons
          ' also get the shared button style for their name.
          sRetButton = "<INPUT type=""Submit"" Name=""$1$"" value=""$2$"" $3$ ></INPUT>"
-         sRetButton = Sys.Tools.Replace(sRetButton, "$1$", oItem.wfB2BGetPWD, vbTextCompare)
-         sRetButton = Sys.Tools.Replace(sRetButton, "$2$", sValue, vbTextCompare)
-         sRetButton = Sys.Tools.Replace(sRetButton, "$3$", ASPWebShopLink.gsGetButtonStyle(oItem, oItem.wfB2BGetPWD), vbTextCompare)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$1$", oItem.wfB2BGetPWD, False)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$2$", sValue, False)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$3$", ASPWebShopLink.gsGetButtonStyle(oItem, oItem.wfB2BGetPWD), False)
 
       End If
 
@@ -471,13 +471,13 @@ Public Class ASPWebShopB2BLoginDetail
 
       Dim sButton As String = oItem.oImageRef.gsGetImageInfo(oItem, ASPWebShopEnum.wfEnumImageType.wfImageTypeB2BGetCreateReadOnly)
 
-      sSRC = Sys.Tools.Split(sButton, ";")(0)
-      sID = Sys.Tools.Split(sButton, ";")(1)
+      sSRC = Sys.Tools.StringFunctions.Split(sButton, ";")(0)
+      sID = Sys.Tools.StringFunctions.Split(sButton, ";")(1)
 
       If sSRC <> "" Then
          sRetButton = "<INPUT type=""Image"" Name=""$1$"" Src=""$2$""></INPUT>"
-         sRetButton = Sys.Tools.Replace(sRetButton, "$1$", oItem.wfB2BCreateReadOnly, vbTextCompare)
-         sRetButton = Sys.Tools.Replace(sRetButton, "$2$", sSRC, vbTextCompare)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$1$", oItem.wfB2BCreateReadOnly, False)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$2$", sSRC, False)
       Else
 
          Dim sValue As String
@@ -489,9 +489,9 @@ Public Class ASPWebShopB2BLoginDetail
 
          sValue = oItem.gsConvertInputValue(sValue)
          sRetButton = "<INPUT type=""Submit"" Name=""$1$"" value=""$2$"" $3$ ></INPUT>"
-         sRetButton = Sys.Tools.Replace(sRetButton, "$1$", oItem.wfB2BCreateReadOnly, vbTextCompare)
-         sRetButton = Sys.Tools.Replace(sRetButton, "$2$", sValue, vbTextCompare)
-         sRetButton = Sys.Tools.Replace(sRetButton, "$3$", ASPWebShopLink.gsGetButtonStyle(oItem, oItem.wfB2BCreateReadOnly), vbTextCompare)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$1$", oItem.wfB2BCreateReadOnly, False)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$2$", sValue, False)
+         sRetButton = Sys.Tools.StringFunctions.Replace(sRetButton, "$3$", ASPWebShopLink.gsGetButtonStyle(oItem, oItem.wfB2BCreateReadOnly), False)
 
       End If
 

@@ -16,7 +16,7 @@ Public Class ASPWebShopConfig
 		sSQL = Replace(sSQL, "$1", gsCStr(oItem.lShopID))
 		
 		'reset all online flags
-		glDBUpdate(oItem.oClientInfo, "tdWebShop", "IsOnline=0")
+		glDBUpdate(oItem.oClientInfo, "tdWebShop", "IsOnline=0", "")
 		Dim sWebShopOnline As String
 		
 		' All rows were just set to 0, so "1" here can only be the default for a missing row, and
@@ -87,7 +87,7 @@ Public Class ASPWebShopConfig
 		Dim oRs As Recordset
 		Dim bRes As Boolean
 		
-		oRs = grsGetDBRecordset(oItem.oClientInfo, "*", "tsMarketPlace", "ShopName=" & gsStr2Sql(sName), DataSources:=PublicEnums.wfEnumDataSources.wfDataSourceData)
+		oRs = grsGetDBRecordset(oItem.oClientInfo, "*", "tsMarketPlace", "ShopName=" & gsStr2Sql(sName), nDataSource:=wfEnumDataSources.wfDataSourceData)
 		bRes = oRs.EOF
 		If bRes Then
 			gbCheckFolder = True

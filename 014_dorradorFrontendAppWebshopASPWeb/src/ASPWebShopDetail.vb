@@ -213,7 +213,7 @@ Public Class ASPWebShopDetail
 
 
         ' Productliste
-        sHTML = Replace(sHTML, oItem.wfCacheProductList, ASPWebShopProductList.gsGetProducts(oItem, bHotTopic, 0))
+        sHTML = Replace(sHTML, oItem.wfCacheProductList, ASPWebShopProductList.gsGetProducts(oItem, bHotTopic, 0, -1))
 
 
         ' Footer

@@ -87,6 +87,18 @@ Public Class ASPWebShopEnum
         wfWebEntityMaxSpecialFormsValue = 4015
         wfWebEntitySpecialBlockTexts = 5000
         wfWebEntityMaxSpecialBlockTextsValue = 5015
+        ' The ranges under the names the link list uses: Para the external sites, Product the
+        ' special products, Products the special catalogs, Form the forms, BlockText the block texts.
+        wfWebEntityPara1 = wfWebEntityExtern
+        wfWebEntityPara16 = wfWebEntityMaxExternValue
+        wfWebEntityProduct1 = wfWebEntitySpecialProducts
+        wfWebEntityProduct16 = wfWebEntityMaxSpecialProductsValue
+        wfWebEntityProducts1 = wfWebEntitySpecialCatalog
+        wfWebEntityProducts16 = wfWebEntityMaxSpecialCatalogsValue
+        wfWebEntityForm1 = wfWebEntitySpecialForm
+        wfWebEntityForm16 = wfWebEntityMaxSpecialFormsValue
+        wfWebEntityBlockText1 = wfWebEntitySpecialBlockTexts
+        wfWebEntityBlockText16 = wfWebEntityMaxSpecialBlockTextsValue
     End Enum
 
     Public Enum wfEnumWebEntityMain
@@ -176,6 +188,72 @@ Public Class ASPWebShopEnum
         wfWebEntityListAttribute = 250
     End Enum
 
+    ''' <summary>
+    ''' The product list's placeholders under the names the list renderer uses: the cells that the
+    ''' shop configuration writes as wfEnumWebEntityList.
+    ''' </summary>
+    Public Enum wfEnumTextShopTypes
+        wfTextProductNumber = wfEnumWebEntityList.wfWebEntityListProductNumber
+        wfTextImage = wfEnumWebEntityList.wfWebEntityListImage
+        wfTextProductNameDetail = wfEnumWebEntityList.wfWebEntityListDescription
+        wfTextProductPrice = wfEnumWebEntityList.wfWebEntityListPrice
+        wfTextBasket = wfEnumWebEntityList.wfWebEntityListOrderButton
+        wfTextProductDetail = wfEnumWebEntityList.wfWebEntityListDetailButton
+        wfTextGroupIntern = wfEnumWebEntityList.wfWebEntityListDescriptionValue
+        wfTextQuantityAvailable = wfEnumWebEntityList.wfWebEntityListAvailableQuantity
+        wfTextProductPriceAlternateCurrency = wfEnumWebEntityList.wfWebEntityListPriceAlternate
+        wfTextProductSearch = wfEnumWebEntityList.wfWebEntityListProductNumberDetail
+        wfTextImageDetail = wfEnumWebEntityList.wfWebEntityListImageDetail
+        wfTextProductNameDetailLink = wfEnumWebEntityList.wfWebEntityListDescriptionDetail
+        wfTextDescriptionLong = wfEnumWebEntityList.wfWebEntityListDescriptionLong
+        wfTextTaxClass = wfEnumWebEntityList.wfWebEntityListTaxClass
+        wfTextManufacturer = wfEnumWebEntityList.wfWebEntityListManufacturer
+        wfTextVariants = wfEnumWebEntityList.wfWebEntityListVariantsCombo
+        wfTextQuantityAvailableDetail = wfEnumWebEntityList.wfWebEntityListAvailableQuantityWithoutVariantPrices
+        wfTextProductPriceDetail = wfEnumWebEntityList.wfWebEntityListPriceWithoutVariantPrices
+        wfTextPurchaseInfo = wfEnumWebEntityList.wfWebEntityListOrderButtonWithoutVariantPrices
+        wfTextProductPriceSWE = wfEnumWebEntityList.wfWebEntityListPriceAlternateWithoutVariantPrices
+        wfTextVariantDetail = wfEnumWebEntityList.wfWebEntityListVariantsComboWithoutVariantPrices
+        wfTextScaledPrices = wfEnumWebEntityList.wfWebEntityListScaledPrices
+        wfTextScaledPricesAdmin = wfEnumWebEntityList.wfWebEntityListScaledPricesAll
+        wfTextProductName1 = wfEnumWebEntityList.wfWebEntityListName1
+        wfTextProductName2 = wfEnumWebEntityList.wfWebEntityListName2
+        wfTextScaledPricesSWE = wfEnumWebEntityList.wfWebEntityListScaledPricesPriceUnit
+        wfTextScaledPricesAdminSWE = wfEnumWebEntityList.wfWebEntityListScaledPricesPriceUnitAll
+        wfTextPricesDetail = wfEnumWebEntityList.wfWebEntityListPriceUnit
+        wfTextProductSimplePrice = wfEnumWebEntityList.wfWebEntityListPriceSimple
+        wfTextDimension = wfEnumWebEntityList.wfWebEntityListDimensionText
+        wfTextAdditionalInfo = wfEnumWebEntityList.wfWebEntityListAdditionalText
+        wfTextManufacturerNumber = wfEnumWebEntityList.wfWebEntityListManufacturerNumber
+        wfTextAttribute = wfEnumWebEntityList.wfWebEntityListAttribute
+    End Enum
+
+    ''' <summary>
+    ''' The main layout's placeholders under the names the page table uses (wfEnumWebEntityMain);
+    ''' the cart ID, the count of products and the country change follow its detail part.
+    ''' </summary>
+    Public Enum wfEnumDetailPart
+        wfDetailPartHeader = wfEnumWebEntityMain.wfWebEntityMainHeader
+        wfDetailPartLinkList = wfEnumWebEntityMain.wfWebEntityMainLinkList
+        wfDetailPartDetail = wfEnumWebEntityMain.wfWebEntityMainDetail
+        wfDetailPartCartID = 604
+        wfDetailPartcountProducts = 605
+        wfDetailPartChangeCountry = 606
+        wfDetailPartAdd1Begin = wfEnumWebEntityMain.wfWebEntityMainAdditionalPart1
+        wfDetailPartAdd2Begin = wfEnumWebEntityMain.wfWebEntityMainAdditionalPart2
+        wfDetailPartSearch = wfEnumWebEntityMain.wfWebEntityMainSearch
+    End Enum
+
+    ''' <summary>
+    ''' The sub-group list's placeholders under the names its renderer uses (wfEnumWebEntitySubGroups).
+    ''' </summary>
+    Public Enum wfEnumProductProperties
+        wfProdMaindesc = wfEnumWebEntitySubGroups.wfWebEntitySubGroupsDesc
+        wfProdImage = wfEnumWebEntitySubGroups.wfWebEntitySubGroupsImage
+        wfProdAllImages = wfEnumWebEntitySubGroups.wfWebEntitySubGroupsImageAll
+        wfProdCatalogdesc = wfEnumWebEntitySubGroups.wfWebEntitySubGroupsCatalogDesc
+    End Enum
+
     Public Enum wfEnumWebEntitySearchPage
         wfWebEntitySearchPageButton = 500
         wfWebEntitySearchPageFieldAll = 501
@@ -187,6 +265,22 @@ Public Class ASPWebShopEnum
         wfWebEntitySearchPageDirectProductManufacturer = 513
         wfWebEntitySearchPageDirectProductManufacturerList = 514
         wfWebEntitySearchPageDirectAttributes = 550
+    End Enum
+
+    ''' <summary>
+    ''' The search page's placeholders under the names the search renderer uses (wfEnumWebEntitySearchPage).
+    ''' </summary>
+    Public Enum wfWebShopIdentificationCode
+        wfStandardTagSearchButton = wfEnumWebEntitySearchPage.wfWebEntitySearchPageButton
+        wfStandardTagSearchInput = wfEnumWebEntitySearchPage.wfWebEntitySearchPageFieldAll
+        wfStandardTagSearchSubGroups = wfEnumWebEntitySearchPage.wfWebEntitySearchPageSubGroupsYes
+        wfStandardTagSearchSubGroupsDefault = wfEnumWebEntitySearchPage.wfWebEntitySearchPageSubGroupsNo
+        wfStandardTagSearchOrderNumber = wfEnumWebEntitySearchPage.wfWebEntitySearchPageDirectProductNumber
+        wfStandardTagSearchCatalog = wfEnumWebEntitySearchPage.wfWebEntitySearchPageDirectProductGroup
+        wfStandardTagSearchCatalogList = wfEnumWebEntitySearchPage.wfWebEntitySearchPageDirectProductGroupList
+        wfStandardTagSearchManufacturer = wfEnumWebEntitySearchPage.wfWebEntitySearchPageDirectProductManufacturer
+        wfStandardTagSearchManufacturerList = wfEnumWebEntitySearchPage.wfWebEntitySearchPageDirectProductManufacturerList
+        wfStandardTagSearchAttribute = wfEnumWebEntitySearchPage.wfWebEntitySearchPageDirectAttributes
     End Enum
 
     Public Enum wfEnumWebEntityB2BLogin
@@ -243,6 +337,15 @@ Public Class ASPWebShopEnum
         wfStartActionAddress = 4
         wfStartActionExternal = 5
         wfStartActionSubGroups = 6
+        ' The names the start page uses (the contact memo is the address start; hot jobs an
+        ' external site).
+        wfActionNews = wfStartActionNews
+        wfActionHotTopic = wfStartActionHotTopic
+        wfActionImage = wfStartActionImage
+        wfActionContact = wfStartActionAddress
+        wfStartActionTop = wfStartActionHotTopic
+        wfStartActionContact = wfStartActionAddress
+        wfStartActionHotJobs = wfStartActionExternal
     End Enum
 
     Public Enum wfEnumMemoType
@@ -288,6 +391,10 @@ Public Class ASPWebShopEnum
         wfQuantityAvailableQuantity = 0
         wfQuantityAvailableDuration = 1
         wfQuantityAvailableYesNo = 2
+        ' The names the product list and detail use.
+        wfQuantityAvailableAll = wfQuantityAvailableSimpleQuantity
+        wfQuantityAvailableClassic = wfQuantityAvailableYesNo
+        wfQuantityAvailableWithProcurementTimeQuantity = wfQuantityAvailableDuration
     End Enum
 
     Public Enum wfEnumShopProperties
@@ -543,6 +650,262 @@ Public Class ASPWebShopEnum
         ''' The range 20000–100000 takes in TextTaxClasses and the message texts 21000–21031.
         ''' </summary>
         wfShopPropertiesTextLast3 = 100000
+        ' The names the callers use for the properties above.
+        CompleteEMail = wfShopPropertiesCompleteEMail
+        IPaymentAccountID = wfShopPropertiesIPaymentAccountID
+        IPaymentUserID = wfShopPropertiesIPaymentUserID
+        IPaymentPwd = wfShopPropertiesIPaymentPwdID
+        MinOrderSum = wfShopPropertiesMinOrderSum
+        PriceListID = wfShopPropertiesPriceListID
+        ShipmentLimit = wfShopPropertiesShippingLimit
+        ShipmentLimit1 = wfShopPropertiesShippingLimit1
+        ShipmentLimit2 = wfShopPropertiesShippingLimit2
+        ShipmentLimit3 = wfShopPropertiesShippingLimit3
+        ShipmentLimit4 = wfShopPropertiesShippingLimit4
+        ShipmentPrice = wfShopPropertiesShippingPrice
+        ShipmentPrice1 = wfShopPropertiesShippingPrice1
+        ShipmentPrice2 = wfShopPropertiesShippingPrice2
+        ShipmentPrice3 = wfShopPropertiesShippingPrice3
+        ShipmentPrice4 = wfShopPropertiesShippingPrice4
+        ShippingCalculationType = wfShopPropertiesShippingCalculationType
+        ShopChangeTax = wfShopPropertiesChangeTax
+        ShopCreateContact = wfShopPropertiesCreateContact
+        ShopEMailMandetory = wfShopPropertiesEMailMandetory
+        ShopOrderType = wfShopPropertiesOrderType
+        ShopOrderTypePayment = wfShopPropertiesOrderTypePayment
+        ShopPayPalCurrency = wfShopPropertiesPayPalCurrency
+        ShopPayPalEMail = wfShopPropertiesPayPalEMail
+        ShopPhoneMandetory = wfShopPropertiesPhoneMandetory
+        ShopUseRoutingPath = wfShopPropertiesUseRoutingPath
+        wfOrderType = wfShopPropertiesOrderType
+        wfShopChangeTax = wfShopPropertiesChangeTax
+        AffilityID = wfShopPropertiesAffility
+        CreateB2BLogin = wfShopPropertiesAutoCreateB2BLogin
+        MailRecipient = wfShopPropertiesEMailShopOwner
+        MailRecipientFrom = wfShopPropertiesEMailFrom
+        ShipmentsNetprices = wfShopPropertiesShippingNet
+        ShippingDesc = wfShopPropertiesShippingText
+        ShopAlternateCurrency = wfShopPropertiesPriceAlternate
+        ShopContactResult = wfShopPropertiesCreateContactResult
+        ShopContactType = wfShopPropertiesCreateContactType
+        ShopDescription = wfShopPropertiesTextShopDescription
+        lClientShippingCostsBorder0 = wfShopPropertiesShippingLimit
+        lClientShippingCostsBorder1 = wfShopPropertiesShippingLimit1
+        lClientShippingCostsBorder2 = wfShopPropertiesShippingLimit2
+        lClientShippingCostsBorder3 = wfShopPropertiesShippingLimit3
+        lClientShippingCostsBorder4 = wfShopPropertiesShippingLimit4
+        lClientShippingCostsNet = wfShopPropertiesShippingNet
+        lClientShippingCostsPrice0 = wfShopPropertiesShippingPrice
+        lClientShippingCostsPrice1 = wfShopPropertiesShippingPrice1
+        lClientShippingCostsPrice2 = wfShopPropertiesShippingPrice2
+        lClientShippingCostsPrice3 = wfShopPropertiesShippingPrice3
+        lClientShippingCostsPrice4 = wfShopPropertiesShippingPrice4
+        lClientShippingCostsType = wfShopPropertiesShippingCalculationType
+        wfAddressEMailMust = wfShopPropertiesEMailMandetory
+        wfAddressPhoneMust = wfShopPropertiesPhoneMandetory
+        wfCmdGetDouble = wfShopPropertiesTextGetDouble
+        wfCmdLoadAddress = wfShopPropertiesTextAddressReadAddress
+        wfEnumCurrencyAlternate = wfShopPropertiesPriceAlternate
+        wfEnumPriceListID = wfShopPropertiesPriceListID
+        wfHDLAddress = wfShopPropertiesTextAddressInto
+        wfHDLDelivery = wfShopPropertiesTextAddressIntoShipping
+        wfPriceList = wfShopPropertiesPriceListID
+        wfProdB2BCustomerCatalogs = wfShopPropertiesShowB2BKatalogs
+        wfProdImageHeightCatalog = wfShopPropertiesCatalogImageHeight
+        wfProdImageWidthCatalog = wfShopPropertiesCatalogImageWidth
+        wfPropInMailWithLinkToShopDetailsView = wfShopPropertiesMailWithLink
+        wfProperty104 = wfShopPropertiesCartName
+        wfProperty21003 = wfShopPropertiesTextHeaderShoppingCart
+        wfProperty22 = wfShopPropertiesAfterOrder
+        wfProperty77 = wfShopPropertiesPaymentWithPrice
+        wfShopAGBOK = wfShopPropertiesTextCartAcceptAGB
+        wfShopDetailOrderHeadingThanks = wfShopPropertiesTextThanksInto
+        wfShopLabelButtonCartOrder = wfShopPropertiesTextCartButtonOrder
+        wfShopLabelButtonCartRefresh = wfShopPropertiesTextCartButtonRecalc
+        wfShopMinGoodsPrice = wfShopPropertiesMinOrderSum
+        wfShopPropAGBError = wfShopPropertiesTextErrNoAGB
+        wfShopPropNoProductError = wfShopPropertiesTextErrNoProducts
+        wfShopPropertiesCheckInputOrderField = wfShopPropertiesOrderFieldCheckInput
+        wfShopPropertiesConditionCheckOrderField = wfShopPropertiesOrderFieldCondition
+        wfShopPropertiesConditionCheckOrderFieldCustomer = wfShopPropertiesOrderFieldConditionCustomer
+        wfShopPropertiesDeliveryDateDefault = wfShopPropertiesDeliveryDateAddDays
+        wfShopPropertiesHideAGB = wfShopPropertiesCartHideAGB
+        wfShopPropertiesInternalNameOrderField = wfShopPropertiesOrderFieldPosFieldName
+        wfShopPropertiesMainLayoutAlign = wfShopPropertiesMainAlign
+        wfShopPropertiesMainLayoutWidth = wfShopPropertiesMainWidth
+        wfShopPropertiesPaymentMustAddedToCartPrice = wfShopPropertiesPaymentWithPrice
+        wfShopPropertiesProductListNavLine = wfShopPropertiesNavShow
+        wfShopPropertiesProductListNavLineAlign = wfShopPropertiesNavAlign
+        wfShopPropertiesProductListPageSize = wfShopPropertiesRowsPage
+        wfShopPropertiesProductListSeparatorLine = wfShopPropertiesProductListSpaceLine
+        wfShopPropertiesQuantityAvailableIn = wfShopPropertiesQuantityAvailIn
+        wfShopPropertiesQuantityAvailableOut = wfShopPropertiesQuantityAvailOut
+        wfShopPropertiesQuantityAvailableRestrictOrder = wfShopPropertiesRestrictOrder
+        wfShopPropertiesSSLDisabled = wfShopPropertiesSSLDisallowed
+        wfShopPropertiesShowDeliveryAddress = wfShopPropertiesShowDeliveryAddresses
+        wfShopPropertiesShowDeliveryDate = wfShopPropertiesDeliveryDate
+        wfShopPropertiesShowOrderField = wfShopPropertiesOrderField
+        wfShopPropertiesShowSearch = wfShopPropertiesSearchEnabled
+        wfShopPropertiesShowStatusButton = wfShopPropertiesStatusEnabled
+        wfShopPropertiesSpecialLayout = wfShopPropertiesSpecialMainLayout
+        wfShopPropertiesTextBlockCellpadding = wfShopPropertiesBlockTextCellpadding
+        wfShopPropertiesUseSSLDefault = wfShopPropertiesSSLDefault
+        wfShopPropertiesUseTemplateForCartNoBorder = wfShopPropertiesCartUseNoBorder
+        wfShopWRR = wfShopPropertiesShowWRR
+        wfShopWRROK = wfShopPropertiesTextCartAcceptWRR
+        wfTNoCustomer = wfShopPropertiesTextAddressErrCustomer
+        wfTPostalCodeWrong = wfShopPropertiesTextAddressErrPLZ
+        ' The settings the callers read that the list above lacks: untranslated from 300, texts
+        ' (translated, as 20000-100000 are) from 22000.
+        AutoChangeBorder = 300
+        Basket = 301
+        CreditCardCheckNumberOptional = 302
+        OrderHistoryAllowEdit = 303
+        PurOrdHistoryDeliverAddressQuery = 304
+        ShopMetaTags = 305
+        pdfViaEmail = 306
+        wfAddressChangeToOrder = 307
+        wfAffilinetNr = 308
+        wfCEMail = 309
+        wfEMail = 310
+        wfEnableDeliveryGroup = 311
+        wfEnableDeliveryLeadtime = 312
+        wfEnumDebugBorder = 313
+        wfEnumExternalFolder = 314
+        wfMailAttachments = 315
+        wfMailMode = 316
+        wfMailPreview = 317
+        wfObtainCustomers = 318
+        wfOrderFieldKey = 319
+        wfOrderTypeExternalDebit = 320
+        wfPROPERTY_MASK_READONLY = 321
+        wfPROPERTY_VERIFYING_REQUIRED = 322
+        wfPayment = 323
+        wfPaymentConditions = 324
+        wfProdWshowsubgroups = 325
+        wfPropActivateCountrySelect = 326
+        wfPropActivateMultiCurrency = 327
+        wfPropBookmarkSettings = 328
+        wfPropBorderAlign = 329
+        wfPropBorderAlignment = 330
+        wfPropCheckSSL = 331
+        wfPropCheckUSTid = 332
+        wfPropCompany = 333
+        wfPropContentAllowed = 334
+        wfPropCustomDataBase = 335
+        wfPropOrderFieldCustomerRestrictionFilter = 336
+        wfPropOrderFieldProductRestrictionFilter = 337
+        wfPropRefresh = 338
+        wfPropSearchPage = 339
+        wfPropShowArticleImageInMail = 340
+        wfPropShowClientDeliveryDateInMail = 341
+        wfPropShowOrderFieldInMail = 342
+        wfPropTagsAuto = 343
+        wfPropWebshopDefaultGroupID = 344
+        wfPropcboCustomerCategory = 345
+        wfPropcboLanguages = 346
+        wfPropertyShopFeedBackMailAdress = 347
+        wfPropertyShopShowFooter = 348
+        wfRecipientEmail = 349
+        wfRecipientEmailAdd = 350
+        wfShipmentConditionProductID = 351
+        wfShipping = 352
+        wfShopAGB = 353
+        wfShopAGBTemplate = 354
+        wfShopEditCustomer = 355
+        wfShopPropAGBPopup = 356
+        wfShopPropButtonGetLoginPWD = 357
+        wfShopPropOrderPosID = 358
+        wfShopPropOrderPosIDIsMaxOrderField = 359
+        wfShopPropPopupItemMaxOrder = 360
+        wfShopPropPopupItemMaxOrderExceptCustomers = 361
+        wfShopPropPopupItemMaxOrderExceptProducts = 362
+        wfShopPropStockCheck = 363
+        wfShopPropWithdrawalRules = 364
+        wfShopPropertiesAfterOrderState = 365
+        wfShopPropertiesCustomerCatalog = 366
+        wfShopPropertiesCustomersOnlyViaB2BServer = 367
+        wfShopPropertiesDocumentListImageHeight = 368
+        wfShopPropertiesDocumentListImageWidth = 369
+        wfShopPropertiesHideWRRCheck = 370
+        wfShopPropertiesHierarchieLevelTypeStart = 371
+        wfShopPropertiesIDLinkList = wfShopPropertiesLinkAddress
+        wfShopPropertiesIDLinkList1 = wfShopPropertiesLinkAddress1
+        wfShopPropertiesIDLogo = 374
+        wfShopPropertiesLoginMode = 375
+        wfShopPropertiesModulation = 376
+        wfShopPropertiesNameOrderField = 377
+        wfShopPropertiesNameSuffix = 378
+        wfShopPropertiesNavigationLayout = 379
+        wfShopPropertiesNoLinkList = 380
+        wfShopPropertiesOrderTypeRelated = 381
+        wfShopPropertiesPageRows = 382
+        wfShopPropertiesProductHierarchieMethod = 383
+        wfShopPropertiesProductListOrderBy = 384
+        wfShopPropertiesQuantityAvailableUserDef = 385
+        wfShopPropertiesQuantityAvailableWithProcurementTimeLocationWithProcurementTime = 386
+        wfShopPropertiesQuantityAvailableWithProcurementTimePlanningType = 387
+        wfShopPropertiesReusePaymentOptions = 388
+        wfShopPropertiesSendMailAsHTML = 389
+        wfShopPropertiesSenderMailMaterialOrders = 390
+        wfShopPropertiesShopHTMLLink1 = 391
+        wfShopPropertiesShopRootURL = 392
+        wfShopPropertiesShopStartURL = 393
+        wfShopPropertiesShowSearchButton = 394
+        wfShopPropertiesSimpleModulation = 395
+        wfShopPropertiesTableCell = 396
+        wfShopPropertiesTemplates = 397
+        wfShopShowButtonAGBWRR = 398
+        wfShopShowButtonCARTACTION = 399
+        wfShopTableBorder = 400
+        wfShopUseStockFromWebshopUser = 401
+        wfTel = 402
+        wfUseMailwesenSaveMail = 403
+        wfWebShopCBoxEditEnabled = 404
+        wfWebShopCBoxExcludeFromSplit = 405
+        wfWebShopShowCBoxAttachments = 406
+        wfWebShopShowCBoxPaymentType = 407
+        ShoppingCartHeaderDeliverFlagName = 22000
+        wfCustomerNumberMust = 22001
+        wfCustomerNumberNote = 22002
+        wfPropChangeCountryText = 22003
+        wfPropPriceUnitText = 22004
+        wfPropWebShopTitle = 22005
+        wfShopLabelButtonCartAction = 22006
+        wfShopPropB2BCreateReadOnlyText = 22007
+        wfShopPropB2BLoginText = 22008
+        wfShopPropGTCText = 22009
+        wfShopPropOrderPosIDUniqueError = 22010
+        wfShopPropQuantity = 22011
+        wfShopPropWithdrawalRulesError = 22012
+        wfShopPropertiesButtonTextSearch = 22013
+        wfShopPropertiesIDBlockTextText1 = wfShopPropertiesTextSpecialBlockText
+        wfShopPropertiesQuantityAvailableText0Header = 22015
+        wfShopPropertiesQuantityAvailableText1 = wfShopPropertiesTextAvailableQuantity
+        wfShopPropertiesQuantityAvailableText1Header = 22017
+        wfShopPropertiesTextAvailableWithProcurementTimeNoQuantity = 22018
+        wfShopPropertiesTextAvailableWithProcurementTimeQuantity = 22019
+        wfShopPropertiesTextBasketProductList = 22020
+        wfShopPropertiesTextCache = wfShopPropertiesTextLanguage
+        wfShopPropertiesTextDetail = 22022
+        wfShopPropertiesTextForm1 = wfShopPropertiesTextSpecialForm
+        wfShopPropertiesTextLinkList1 = wfShopPropertiesTextLink1
+        wfShopPropertiesTextPara1 = wfShopPropertiesTextExtern
+        wfShopPropertiesTextProduct1 = wfShopPropertiesTextSpecialProducts
+        wfShopPropertiesTextProducts1 = wfShopPropertiesTextSpecialCatalog
+        wfShopPropertiesTextQuantityAvailableMode = 22028
+        wfShopPropertiesTextSearchResult = 22029
+        wfShop_CartIniWRRTitle = 22030
+        wfTAlreadyRegistered = 22031
+        wfWebShopPaymentTextAfterSum = 22032
+        wfWebShopShipmentText1 = 22033
+        wfWebShopShipmentText2 = 22034
+        wfWebShopShipmentText3 = 22035
+        wfWebShopShoppingCartInfoText = 22036
+        wfWebShopShoppingCartText = 22037
+        wfWebShopSumshoppingCartText = 22038
+        wfWebShopTaxTextAfterSum = 22039
+        wfWebShopTotalSumText = 22040
     End Enum
 
     Public Enum wfEnumActionType
@@ -589,6 +952,12 @@ Public Class ASPWebShopEnum
         wfActionForm
         wfActionSearchPage
         wfActionWRR = 31
+        wfActionResellers = 32
+        ' The names the page parts use for the actions above.
+        wfActionNewsDetail = wfActionNews
+        wfActionProductList = wfActionProducts
+        wfActionProductDetail = wfActionProductDetails
+        wfActionProduct = wfActionProductDetails
     End Enum
 
     Public Enum wfEnumEntityType
@@ -602,6 +971,8 @@ Public Class ASPWebShopEnum
         wfEntityTypeDetailSubGroups = 8
         wfEntityTypeSearchPage = 9
         wfEntityTypeMainLayout = 10
+        ' The formatting row of the search page's button (tdWebShopContent.Type).
+        wfEntityTypeButton = 11
         wfEntityTypeAdditionalPart = 50
     End Enum
 
@@ -630,6 +1001,30 @@ Public Class ASPWebShopEnum
         wfShoppingCartActionGetDouble = 15
         wfShoppingCartActionPaymentReturnCart = 16
         wfShoppingCartActionRefreshCart = 17
+        wfShoppingCartActionReceiver = 18            'Delivery (receiver) address page
+        wfShoppingCartActionOrderEdit = 19
+        wfShoppingCartActionReceiverReturnCart = 20
+        wfShoppingCartActionFinalReturnCart = 21
+        ' The names the cart's steps and pages use for the actions above.
+        wfShoppingCartActionBasket = wfShoppingCartActionDoneOK
+        wfShoppingCartActionStartOrder = wfShoppingCartActionOrder
+        wfShoppingCartActionEnterAddress = wfShoppingCartActionShipping
+        wfShoppingCartActionReadTmp = wfShoppingCartActionLoadAddress
+        wfShoppingCartActionPrintPreview = wfShoppingCartActionGetDouble
+        wfShoppingCartActionEnterDeliveryAddress = wfShoppingCartActionLoadAddressDelivery
+        wfShoppingCartActionAddNewAddress = wfShoppingCartActionReceiver
+        wfShoppingCartActionEnterPayment = wfShoppingCartActionPayment
+        wfShoppingCartActionFinish = wfShoppingCartActionFinal
+        wfShoppingCartActionGetPaymentAddin = wfShoppingCartActionPaymentAddin
+        wfShoppingCartOrderNextTime = wfShoppingCartActionRefreshCart
+        bReportErrorNotice = wfShoppingCartActionShopError
+        bPaymentFailureNotice = wfShoppingCartActionPaymentError
+        wfShoppingCartActionAddArt = wfShoppingCartActionAdd
+        wfShoppingCartActionAddAddress = wfShoppingCartActionLoadAddress
+        wfShoppingCartActionAddressError = wfShoppingCartActionGetDouble
+        wfShoppingCartActionAddAddressDelivery = wfShoppingCartActionLoadAddressDelivery
+        wfShoppingCartActionError = wfShoppingCartActionShopError
+        wfShoppingCartActionApplyCountry = wfShoppingCartActionRecalcChangeCountry
     End Enum
 
     ''' <summary>
@@ -737,6 +1132,57 @@ Public Class ASPWebShopEnum
         wfImageTypeSpecialCatalog = 7000
         wfImageTypeSpecialForm = 8000
         wfImageTypeSpecialBlockTexts = 9000
+        ' The same blocks under the names the link list uses.
+        wfImageTypePara1 = wfImageTypeExtern
+        wfImageTypeProduct1 = wfImageTypeSpecialProducts
+        wfImageTypeProducts1 = wfImageTypeSpecialCatalog
+        wfImageTypeForm1 = wfImageTypeSpecialForm
+        wfImageTypeBlockTextImage1 = wfImageTypeSpecialBlockTexts
+        wfImageTypeCache = wfImageTypeLanguage
+        ImageType_Language = wfImageTypeLanguage
+        wfImageTypeQuantityAvailable1 = wfImageTypeAvailableQuantity
+        etiAddin = wfImageTypeAddIns
+    End Enum
+
+    ''' <summary>
+    ''' Who sees a block text (tdWebShopEntityParams.ShowCase).
+    ''' </summary>
+    Public Enum wfEnumShowCase
+        wfShowCaseAll = 0
+        wfShowCaseCustomer = 1
+        wfShowCaseCatalogDetails = 2
+        wfShowCaseProductDetails = 3
+    End Enum
+
+    ''' <summary>
+    ''' The cart check of the order reference (wfShopPropPopupItemMaxOrder): none, filled in for
+    ''' add-in orders, unique for web-shop orders, or both.
+    ''' </summary>
+    Public Enum wfEnumMaxOrderType
+        wfMaxOrderNo = 0
+        wfMaxOrderOnlyWebshop = 1
+        wfMaxOrderOnlyAddIn = 2
+        wfMaxOrderOnlyWebshopOrAddIn = 3
+    End Enum
+
+    ''' <summary>
+    ''' The address's double check state (ASPWebShopAddressInfo.lDoubleCheckID): 0 not yet checked,
+    ''' so the order runs the check; -2 confirmed as new; above 0 the double found.
+    ''' </summary>
+    Public Enum wfEnumDoubleCheck
+        wfDoubleBestellungIntern = 0
+    End Enum
+
+    ''' <summary>
+    ''' Content types (tdWebShopContent.Type) under the names the page table and sub-groups use.
+    ''' </summary>
+    Public Enum wfEnumLayout
+        wfLayoutLinks = wfEnumEntityType.wfEntityTypeLinkList
+        wfLayoutWebShop10 = wfEnumEntityType.wfEntityTypeMainLayout
+    End Enum
+
+    Public Enum wfEnumShopPages
+        wfShopDetailsSubEntry = wfEnumEntityType.wfEntityTypeDetailSubGroups
     End Enum
 
     Public Enum wfEnumB2BLoginMode

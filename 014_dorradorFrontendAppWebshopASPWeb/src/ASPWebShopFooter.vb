@@ -109,7 +109,7 @@ Public Class ASPWebShopFooter
         osb.bAppend("&nbsp;")
         ' The ";" separator here must match the one the "$-1-$" markers were replaced with
         ' above.
-        osb.bAppend(gsWriteListCombo(oItem.oClientInfo, "cboInfoProducts", sLabel, sFooterBasket, "", "", ";"))
+        osb.bAppend(AspCombo.gsWriteListCombo(oItem.oClientInfo, "cboInfoProducts", sLabel, sFooterBasket, "", "", ";"))
         osb.bAppend("&nbsp;")
         osb.bAppend(sLabels(1))
         osb.bAppend(aTmp(1))

@@ -488,6 +488,25 @@ Public Class ASPWebShopItem
 		End Get
 	End Property
 
+	Public ReadOnly Property wfModulationPelbevio() As String
+		Get
+			Return "Pelbevio"
+		End Get
+	End Property
+
+	' The captions the thank-you page marks its parts with (HTML comments).
+	Public ReadOnly Property wfStyleCaptionShoppingCartHeader() As String
+		Get
+			Return "ShoppingCartHeader"
+		End Get
+	End Property
+
+	Public ReadOnly Property wfStyleCaptionShoppingCartThanks() As String
+		Get
+			Return "ShoppingCartThanks"
+		End Get
+	End Property
+
 	Public ReadOnly Property wfWebshopFile(Optional ByVal bComplete As Boolean = True) As String
 		Get
 			Return wfWebshopFile(bComplete, "")

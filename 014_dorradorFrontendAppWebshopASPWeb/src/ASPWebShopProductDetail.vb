@@ -887,7 +887,7 @@ Public Class ASPWebShopProductDetail
             sOutput.bAppend("<TR>")
             sOutput.bAppend("<TD Class=""" & oItem.wfStyleDetailProductList & """ >")
             If rs.Fields("ShowAsHTML").bValue Then
-                sOutput.bAppend(DocDocumentsT.gsGetDocumentLink(oItem.oClientInfo, ToolFunctions.gbSSLRequest(oItem.oRequest), rs.Fields("DocumentID").lValue, True, , "_blank", sExtra, True))
+                sOutput.bAppend(DocDocumentsT.gsGetDocumentLink(oItem.oClientInfo, ToolFunctions.gbSSLRequest(oItem.oRequest), rs.Fields("DocumentID").lValue, True, "", "_blank", sExtra, True))
             Else
                 ' ShopImage points to a preview document. If the preview is not HTML, only the
                 ' preview is linked. If it is HTML, the main document is linked with the
@@ -896,15 +896,15 @@ Public Class ASPWebShopProductDetail
                     rs1 = DataMethods.grsGetDBRecordset(oItem.oClientInfo, "DocumentID, ShowAsHTML", "tdDocuments As d inner join tsDocumentTypes as dt on d.DocumentType=dt.DocumentTypeID", "d.DocumentID=" & rs.Fields("ShopImage").lValue)
                     If Not rs1.EOF Then
                         If Not (rs1.Fields("ShowAsHTML").bValue) Then
-                            sOutput.bAppend(DocDocumentsT.gsGetDocumentLink(oItem.oClientInfo, ToolFunctions.gbSSLRequest(oItem.oRequest), rs1.Fields("DocumentID").lValue, True, , "_blank", "", True))
+                            sOutput.bAppend(DocDocumentsT.gsGetDocumentLink(oItem.oClientInfo, ToolFunctions.gbSSLRequest(oItem.oRequest), rs1.Fields("DocumentID").lValue, True, "", "_blank", "", True))
                         Else
-                            sOutput.bAppend(DocDocumentsT.gsGetDocumentLink(oItem.oClientInfo, ToolFunctions.gbSSLRequest(oItem.oRequest), rs.Fields("DocumentID").lValue, True, DocDocumentsT.gsGetDocumentLink(oItem.oClientInfo, ToolFunctions.gbSSLRequest(oItem.oRequest), rs1.Fields("DocumentID").lValue, True, , "_blank", sExtra, True), "_blank", "", True))
+                            sOutput.bAppend(DocDocumentsT.gsGetDocumentLink(oItem.oClientInfo, ToolFunctions.gbSSLRequest(oItem.oRequest), rs.Fields("DocumentID").lValue, True, DocDocumentsT.gsGetDocumentLink(oItem.oClientInfo, ToolFunctions.gbSSLRequest(oItem.oRequest), rs1.Fields("DocumentID").lValue, True, "", "_blank", sExtra, True), "_blank", "", True))
                         End If
                     End If
 
                 Else
 
-                    sOutput.bAppend(DocDocumentsT.gsGetDocumentLink(oItem.oClientInfo, ToolFunctions.gbSSLRequest(oItem.oRequest), rs.Fields("DocumentID").lValue, True, , "_blank", sExtra, True))
+                    sOutput.bAppend(DocDocumentsT.gsGetDocumentLink(oItem.oClientInfo, ToolFunctions.gbSSLRequest(oItem.oRequest), rs.Fields("DocumentID").lValue, True, "", "_blank", sExtra, True))
 
                 End If
 
@@ -1721,7 +1721,7 @@ Err_MSToolbar:
         If lReleasedComponentID <> 0 Then
             ' The list is exploded for a quantity of 1 as of now, and each position gives
             ' level, reference, text, quantity and unit.
-            colComponents = Components.Functions.gcolGetPlainComponentMembers(oItem.oClientInfo, lReleasedComponentID, Decimal.One, Components.PublicEnums.wfEnumComponentPosTypes.wfComponentAll, True, False, True, 0, Date.Now)
+            colComponents = Components.Functions.gcolGetPlainComponentMembers(oItem.oClientInfo, lReleasedComponentID, Decimal.One, 0, True, False, True, 0, Date.Now)
             If colComponents Is Nothing Then
                 Return ""
             End If

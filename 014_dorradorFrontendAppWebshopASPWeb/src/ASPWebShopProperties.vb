@@ -33,7 +33,7 @@ Try
     ' with no row stays uncached, returns "" and is queried again on the next call.
     psTmp = gsCStr(mcolValues("ID" & lPropID))
 Catch
-    rs = grsGetDBRecordset(oItem.oClientInfo, "ShopValue,ShopValue2", "tdWebShopProperties", "WebShopID=" & oItem.lShopID & " AND ShopProperty=" & lPropID, rsTableLevel:=wfEnumDataSources.wfDataSourceData)
+    rs = grsGetDBRecordset(oItem.oClientInfo, "ShopValue,ShopValue2", "tdWebShopProperties", "WebShopID=" & oItem.lShopID & " AND ShopProperty=" & lPropID, nDataSource:=wfEnumDataSources.wfDataSourceData)
         If Not rs.EOF Then
             psTmp = rs.Fields("ShopValue").sValue
             mcolValues.Add(psTmp, "ID" & lPropID)
@@ -130,7 +130,7 @@ Public Function gbCacheProperty(ByVal oItem As ASPWebShopItem) As String
 Dim rs As Recordset
 
     rs = grsGetDBRecordset(oItem.oClientInfo, "ShopValue,ShopProperty,ShopValue2", "tdWebShopProperties", "WebShopID=" & oItem.lShopID, _
-                           rsTableLevel:=wfEnumDataSources.wfDataSourceData)
+                           nDataSource:=wfEnumDataSources.wfDataSourceData)
 
     ' New collections drop stale entries. Add throws on a duplicate key, so this relies on one row
     ' per property, which gbSetProperty keeps by deleting before inserting.

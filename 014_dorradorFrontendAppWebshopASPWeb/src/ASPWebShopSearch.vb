@@ -119,7 +119,7 @@ Public Class ASPWebShopSearch
 
         '-Build SearchPage
         With oItem
-            rs = .oClientInfo.oAppDB.OpenRecordset(sSql)
+            rs = grsGetDBRecordsetDirect(.oClientInfo, sSql)
             Do While Not rs.EOF
             Dim sStyleFormat As String
 
@@ -134,7 +134,7 @@ Public Class ASPWebShopSearch
                 sStyleTable = rs.Fields("ColumnTags").sValue
                 sStyleTR = rs.Fields("RowTags").sValue
 
-                sStyleFormat = "ColumnID=$1$ and RowID=$2$ and Type=" & wfEnumContentType.wfContentTypes.wfContentButton & " and WebShopID=$3$"
+                sStyleFormat = "ColumnID=$1$ and RowID=$2$ and Type=" & wfEnumEntityType.wfEntityTypeButton & " and WebShopID=$3$"
                 sStyleFormat = Replace(sStyleFormat, "$1$", rs.Fields("ColumnID").sValue, True)
                 sStyleFormat = Replace(sStyleFormat, "$2$", rs.Fields("RowID").sValue, True)
                 sStyleFormat = Replace(sStyleFormat, "$3$", gsCStr(oItem.lShopID), True)
@@ -212,16 +212,16 @@ Public Class ASPWebShopSearch
 
                 'Search after attributes
                 If InStr(1, sContent, "$" & wfWebShopIdentificationCode.wfStandardTagSearchAttribute & ":", True) > 0 Then
-                    rsAttributes = oItem.oClientInfo.oAppDB.OpenRecordset("SELECT tdAttributes.AttributeName,AttributeType FROM tdAttributeTargets " & _
+                    rsAttributes = grsGetDBRecordsetDirect(oItem.oClientInfo, "SELECT tdAttributes.AttributeName,AttributeType FROM tdAttributeTargets " & _
                                                                      "inner join tdAttributes on " & _
                                                                      "tdAttributes.AttributeName=tdAttributeTargets.AttributeName " & _
                                                                      "WHERE AttributeEntity = 2000")
                     Do While Not rsAttributes.EOF
                         Select Case rsAttributes.Item("AttributeType").lValue
-                            Case wfEnumAttributeTypes.wfTypeBool
+                            Case ASPWebShopAttrib.wfEnumAttributeTypes.wfTypeBool
                                 sContent = Replace(sContent, "$" & wfWebShopIdentificationCode.wfStandardTagSearchAttribute & ":" & rsAttributes.Fields("AttributeName").sValue & ":$", _
                                                     msGetDirectFieldCheckbox(oItem, "Attribute_" & rsAttributes.Item("AttributeName").sValue), True)
-                            Case wfEnumAttributeTypes.wfTypeList
+                            Case ASPWebShopAttrib.wfEnumAttributeTypes.wfTypeList
                                 sContent = Replace(sContent, "$" & wfWebShopIdentificationCode.wfStandardTagSearchAttribute & ":" & rsAttributes.Fields("AttributeName").sValue & ":$", _
                                                     msGetDirectFieldListCombo(oItem, rsAttributes.Item("AttributeName").sValue), True)
                             Case Else
@@ -309,7 +309,7 @@ Public Class ASPWebShopSearch
         Dim sList As String
 
         oRs = grsGetDBRecordset(oItem.oClientInfo, "ListValue", "tdAttributesLists", _
-                                  "AttributeName=" & gsStr2Sql(sAttribute), rsTableLevel:=wfEnumDataSources.wfDataSourceData)
+                                  "AttributeName=" & gsStr2Sql(sAttribute), nDataSource:=wfEnumDataSources.wfDataSourceData)
 
         ' Builds two parallel ";"-joined lists, raw values and translated captions, in the same
         ' order and each with a leading ";". Values A and B give ";A;B". A value containing ";"

@@ -124,7 +124,7 @@ Partial Public Class ASPWebShopShoppingCart
     Private Shared Sub mSaveDOM(ByVal oItem As ASPWebShopItem, ByVal oXML As dorrador.Sys.Xml.XmlDocument)
         ' The event gets the same document object, and the XML is serialised only after the
         ' event returns, so any change a handler makes to it is stored.
-        gbRaiseBeforeEventObject(oItem.oClientInfo, "Webshop", "SaveCart", , oXML)
+        gbRaiseBeforeEventObject(oItem.oClientInfo, "Webshop", "SaveCart", "", oXML)
         gbSetClientValue(oItem.oClientInfo, oItem.wfClientValueProducts, oXML.xml)
     End Sub
     Private Shared Function msGetText(ByVal oNode As dorrador.Sys.Xml.XmlNode, ByVal sTag As String) As String
@@ -166,7 +166,7 @@ Partial Public Class ASPWebShopShoppingCart
         On Error Resume Next
         ' If the hidden field is missing, the lookup fails silently and lLastShoppingAction
         ' keeps its previous value.
-        oFormVar = oItem.colFormParameter.gvarFormParameter("HIDDENCurrentAction")
+        oFormVar = oItem.colFormParameter("HIDDENCurrentAction")
         oItem.lLastShoppingAction = oFormVar.sValue
         On Error GoTo 0
 
@@ -194,7 +194,7 @@ Partial Public Class ASPWebShopShoppingCart
                         ' leaves the old value, which would still hold HIDDENCurrentAction and
                         ' count as a ticked box.
                         oFormVar = Nothing
-                        oFormVar = oItem.colFormParameter.gvarFormParameter("chkAGBOK")
+                        oFormVar = oItem.colFormParameter("chkAGBOK")
                         On Error GoTo 0
                         ' An unticked HTML checkbox is not posted, so a missing chkAGBOK means
                         ' the terms were not accepted. When the popup property is "-1", this
@@ -211,7 +211,7 @@ Partial Public Class ASPWebShopShoppingCart
                     If oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropWithdrawalRules) = "-1" Then
                         On Error Resume Next
                         oFormVar = Nothing
-                        oFormVar = oItem.colFormParameter.gvarFormParameter("chkWRROK")
+                        oFormVar = oItem.colFormParameter("chkWRROK")
                         On Error GoTo 0
                         If oFormVar Is Nothing Then
                             ' Joined with <BR> so that missing terms consent and missing
@@ -422,7 +422,7 @@ Partial Public Class ASPWebShopShoppingCart
                 If lNextAction = ASPWebShopEnum.wfEnumShoppingCartActionRefresh.wfShoppingCartActionThanks Then
                     ' Cart and payment data are cleared only when the order went through. An
                     ' order ID of -1 afterwards sends the visitor back to the cart.
-                    If ASPWebShopProcessOrder.gbExecuteOrder(oItem) Then
+                    If ASPWebShopProcessOrder.gbExecuteOrder(oItem, True) Then
                         gbClearClientValue(oItem.oClientInfo, oItem.wfClientValueProducts)
                         gbClearClientValue(oItem.oClientInfo, oItem.wfClientValuePayment)
                     End If

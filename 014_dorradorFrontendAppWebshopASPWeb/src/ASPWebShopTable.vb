@@ -679,7 +679,7 @@ Public Class ASPWebShopTable
         sHTMLAll = Replace(sHTMLAll, oItem.sPortalBookmark, oItem.wfPortalFile)
 
         sHTMLAll = Replace(sHTMLAll, oItem.sReplacePathApp, oItem.sWebPageRoot & "/")
-        sHTMLAll = Replace(sHTMLAll, oItem.sReplacePathDoc, ASPWebShopImages.sGetPathPrefix(oItem))
+        sHTMLAll = Replace(sHTMLAll, oItem.sReplacePathDoc, ASPWebShopImages.sGetPathPrefix(oItem, True))
         sHTMLAll = Replace(sHTMLAll, oItem.sReplaceEmpty, "")
 
         sHTMLAll = Replace(sHTMLAll, oItem.wfCacheExternalDetail, "")

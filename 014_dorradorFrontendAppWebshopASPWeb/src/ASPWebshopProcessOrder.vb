@@ -704,7 +704,7 @@ Public Class ASPWebShopProcessOrder
 
                 If lProductID = 0 Then
 
-                    If Not oPos.gbNew(oItem.oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosShippingCosts) Then
+                    If Not oPos.gbNew(oItem.oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeManual) Then
                         msSetPositions = gsTranslateUserLanguage(oItem.oClientInfo, "Fehler beim Initialisieren der Versandposition: ", oItem.sLanguage)
                     End If
 
@@ -738,7 +738,7 @@ Public Class ASPWebShopProcessOrder
                     oPos.oMember.Prop("Name2") = ""
                 End If
             Else
-                If Not oPos.gbNew(oItem.oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosDiscount) Then
+                If Not oPos.gbNew(oItem.oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeDiscount) Then
                     msSetPositions = gsTranslateUserLanguage(oItem.oClientInfo, "Fehler beim Setzen des Versandrabattes: " & sID, oItem.sLanguage)
                     Exit Function
                 End If
@@ -779,7 +779,7 @@ Public Class ASPWebShopProcessOrder
                 oPos = New dorrador.BusinessTasks.Sales.Orders.SalesOrderPos
                 If lPaymentConditionProductID = 0 Then
 
-                    If Not oPos.gbNew(oItem.oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosShippingCosts) Then
+                    If Not oPos.gbNew(oItem.oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeManual) Then
                         msSetPositions = gsTranslateUserLanguage(oItem.oClientInfo, "Fehler beim Initialisieren der Zahlungsposition: ", oItem.sLanguage)
                     End If
 
@@ -949,7 +949,7 @@ Public Class ASPWebShopProcessOrder
 
         If sMailBodyCustomerTo <> "" Then
             sMailBodyCustomerFrom = sMailBodyCustomerTo
-            sMailBodyCustomerFrom = dorrador.BusinessTasks.Base.MailTools.MailTools.gsGetEMailAddress(sMailBodyCustomerFrom, oItem.oAddressInfo.sName1, oItem(oItem))
+            sMailBodyCustomerFrom = dorrador.BusinessTasks.Base.MailTools.MailTools.gsGetEMailAddress(sMailBodyCustomerFrom, oItem.oAddressInfo.sName1, oItem(oItem), 0)
             If oItem.sModulation = oItem.wfModulationSMSShop Then
                 If oItem.oAddressInfo.sEmail2 <> "" And oItem.oAddressInfo.sEmail2 <> sMailBodyCustomerTo Then
                     If sMailBodyCustomerTo = "" Then
@@ -1273,7 +1273,7 @@ Public Class ASPWebShopProcessOrder
 
         oPos = New dorrador.BusinessTasks.Sales.Orders.SalesOrderPos
 
-        If Not oPos.gbNew(oItem.oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosAutostorno) Then
+        If Not oPos.gbNew(oItem.oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeText) Then
             oItem.oClientInfo.LogSysEvent("Autostorno - Pos Init")
             Exit Sub
         End If

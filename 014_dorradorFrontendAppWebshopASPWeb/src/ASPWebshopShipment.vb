@@ -35,7 +35,7 @@ Public Class ASPWebshopShipment
     Dim sShipment As String = ""
     Dim rs As Recordset
 
-        rs = grsGetDBRecordset(oItem.oClientInfo, "ShipmentCondName", "tdWebshopShipment", "WebShopID=" & oItem.lShopID, rsTableLevel:=wfEnumDataSources.wfDataSourceData)
+        rs = grsGetDBRecordset(oItem.oClientInfo, "ShipmentCondName", "tdWebshopShipment", "WebShopID=" & oItem.lShopID, nDataSource:=wfEnumDataSources.wfDataSourceData)
         Do While Not rs.EOF
             ' Joins names with ";" and no trailing separator (e.g. "A;B"). No rows give "".
             If sShipment <> "" Then sShipment &= ";"

@@ -60,7 +60,7 @@ Partial Public Class ASPWebShopShoppingCart
         End If
         oItem.oPaymentInfo.gReadCustomer(oItem)
         Dim sParam As String = oItem.sParam
-        lPayment = oItem.oPaymentInfo.glPaymentType(oItem)
+        lPayment = oItem.oPaymentInfo.lAddIn(oItem)
         ' The add-in class is looked up by payment type ID.
         Dim cName As String = gsGetDBValue(oItem.oClientInfo, "AddInClass", "tsWebShopAddIn", "AddInID=" & lPayment, "", wfEnumDataSources.wfDataSourceData)
         ' The split happens before the "WF" prefix is stripped. So "WFPay.Card" gives "WFPay" as

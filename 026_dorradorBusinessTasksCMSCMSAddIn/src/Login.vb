@@ -437,7 +437,7 @@ Err_gbRunAction:
 
         If sResult = wfEmptyPWD Then
             sResult = gsCreatePassword(10)
-            sResult = gsEncrypt(sResult)
+            sResult = gsEncrypt(sResult, "")
             Dim sSQL As String
             sSQL = "INSERT tdCMSUsersPassword(CMSAccount,CMSAccountType,Password) VALUES($1$,$2$,$3$)"
             sSQL = Replace(sSQL, "$1$", lAccountID)
@@ -445,7 +445,7 @@ Err_gbRunAction:
             sSQL = Replace(sSQL, "$3$", gsStr2Sql(sResult))
             glDBExecute(oInfo.oClientInfo, sSQL)
         End If
-        sResult = gsDecrypt(sResult)
+        sResult = gsDecrypt(sResult, "")
 
         Return sResult
     End Function
@@ -1795,7 +1795,7 @@ Err_gbRunAction:
         sResult = gsGetDBValue(oInfo.oClientInfo, "Password", "tdCMSUsersPassword", "CMSAccount=" & lAccountID & " AND " & "CMSAccountType= " & lAccountType, wfEmptyPWD)
 
         If sResult <> wfEmptyPWD Then
-            sResult = gsDecrypt(sResult)
+            sResult = gsDecrypt(sResult, "")
         End If
         Return sResult
     End Function
@@ -1805,7 +1805,7 @@ Err_gbRunAction:
         Dim sSQL As String
         Dim sMessage As String
 
-        sPWDEnc = gsEncrypt(sPWD)
+        sPWDEnc = gsEncrypt(sPWD, "")
 
         'Check Password Security
 
@@ -1921,7 +1921,7 @@ Err_gbRunAction:
             End If
 
 
-            sPWDDB = gsEncrypt(sPWDNew)
+            sPWDDB = gsEncrypt(sPWDNew, "")
             Call glDBUpdate(oInfo.oClientInfo, "tdCMSUsersPassword", "Password=" & gsStr2Sql(sPWDDB), "CMSAccount=" & lAccountID & " AND " & "CMSAccountType= " & lAccountType)
 
             If Not dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oInfo.oClientInfo, "CMSAddin", "ChangePWD", "", oDyn, sMsg) Then
@@ -2008,7 +2008,7 @@ Err_gbRunAction:
                 Dim sAccount As String
                 Dim lSiteType As Integer
 
-                sString = gsDecrypt(oCookie.Value)
+                sString = gsDecrypt(oCookie.Value, "")
                 Dim sSplit() As String
                 sSplit = Split(sString, wfCookieSeperator)
                 sAccount = sSplit(0)
@@ -2073,7 +2073,7 @@ Err_gbRunAction:
             If bSetCookie Then
                 Dim sString As String
                 sString = sAccount & wfCookieSeperator & sPWD & wfCookieSeperator & sEMail & wfCookieSeperator & oInfo.lCurrentSiteTypeID
-                sString = gsEncrypt(sString)
+                sString = gsEncrypt(sString, "")
                 oCookie.Value = sString
                 oCookie.HttpOnly = True
                 oCookie.Expires = DateAdd("m", 2, Date.Today)

@@ -1417,7 +1417,7 @@ L0:
 
                 ' *** Send PDW ***
                 If bSendInvitationPDW Then
-                    If Not oLogin.gbSendPWD(oInfo, 1000, lCreateProspect_AddressID, CMSAddInLogin.Login.wfEnumEMailStatus.wfEMailStatusNone) Then
+                    If Not oLogin.gbSendPWD(oInfo, 1000, lCreateProspect_AddressID, CMSAddInLogin.Login.wfEnumEMailStatus.wfEMailStatusNew) Then
                     End If
                 End If
             End If

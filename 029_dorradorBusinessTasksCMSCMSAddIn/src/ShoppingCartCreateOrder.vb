@@ -577,7 +577,7 @@ Public Class ShoppingCartCreateOrder
 
       sCountry = oDynFKTPar.sProp("Country", "")
       If sCountry.Length = 0 Then
-        sCountry = oinfo.oClientInfo.oSessionCache.gsGetValue("DataView", "Info", "Global_CountryID")
+        sCountry = oinfo.oClientInfo.oSessionCache.gsGetValue("DataView", "Info", "Global_CountryID", "")
       End If
 
       lCustomerID = glCInt(glCopyCustomerTemplate2(oinfo.oClientInfo, "Template_WebShopCustomer", sCountry, True))
@@ -608,7 +608,7 @@ Public Class ShoppingCartCreateOrder
         sInsertField = ""
         oRes1 = grsGetDBRecordset(oinfo.oClientInfo, "*", "tdAddresses", "AddressID=" & lAddressID)
 
-        Call gbBuildUpdateExpression(oinfo.oClientInfo, oDynFKTPar, oRes1, "AddressID", sInsertField)
+        Call DynamicObjectTools.gbBuildUpdateExpression(oinfo.oClientInfo, oDynFKTPar, oRes1, "AddressID", sInsertField)
 
         If sInsertField <> "" Then
           glDBUpdate(oinfo.oClientInfo, "tdAddresses", sInsertField, "AddressID=" & lAddressID)
@@ -625,7 +625,7 @@ Public Class ShoppingCartCreateOrder
 
         sInsertField = ""
         oRes1 = grsGetDBRecordset(oinfo.oClientInfo, "*", "tdCustomers", "CustomerID=" & lCustomerID)
-        Call gbBuildUpdateExpression(oinfo.oClientInfo, oDynFKTPar, oRes1, "CustomerID", sInsertField)
+        Call DynamicObjectTools.gbBuildUpdateExpression(oinfo.oClientInfo, oDynFKTPar, oRes1, "CustomerID", sInsertField)
 
         If sInsertField <> "" Then
           glDBUpdate(oinfo.oClientInfo, "tdCustomers", sInsertField, "CustomerID=" & lCustomerID)
@@ -661,7 +661,7 @@ Public Class ShoppingCartCreateOrder
             sInsertField = ""
             oRes2 = grsGetDBRecordset(oinfo.oClientInfo, "*", "tdContacts", "1=2")
 
-            Call gbBuildInsertExpression(oinfo.oClientInfo, oDynFKTPar, oRes2, "", sSql_Insert1, sInsertField)
+            Call DynamicObjectTools.gbBuildInsertExpression(oinfo.oClientInfo, oDynFKTPar, oRes2, "", sSql_Insert1, sInsertField)
 
             sSql_Insert2 = "INSERT tdContacts (" &
                             sSql_Insert1 &
@@ -726,7 +726,7 @@ Public Class ShoppingCartCreateOrder
             oDynFKTPar.Prop("CustomerID") = lCustomerID
           End If
 
-          Call gbBuildInsertExpression(oinfo.oClientInfo, oDynFKTPar, oRs, "", sSql_Insert1, sInsertValue)
+          Call DynamicObjectTools.gbBuildInsertExpression(oinfo.oClientInfo, oDynFKTPar, oRs, "", sSql_Insert1, sInsertValue)
           sSql_Insert2 = "INSERT tdBankData (BankDataID," &
                           sSql_Insert1 &
                           ") VALUES (" & lBankDataID & "," &
@@ -960,7 +960,7 @@ Public Class ShoppingCartCreateOrder
                 sInsertField = ""
                 sValue = ""
 
-                Call gbBuildInsertExpression(oInfo.oClientInfo, oSADynFKTParams, oRs, String.Empty, sInsertField, sValue)
+                Call DynamicObjectTools.gbBuildInsertExpression(oInfo.oClientInfo, oSADynFKTParams, oRs, String.Empty, sInsertField, sValue)
                 sSql_Insert = "INSERT tdAddresses(" & sInsertField & ")" & "VALUES(" & sValue & ")"
                 Call glDBExecute(oInfo.oClientInfo, sSql_Insert)
 

@@ -119,10 +119,10 @@ Implements wfICMSAddin.ICMSAddinInit
         oInfo.oCMSInfos.gbRemoveProperty("ShoppingCart_PaymentTypeCurr")
         oInfo.oCMSInfos.gbRemoveProperty("ShoppingCart_PaymentTypeCurr")
 
-        For Each oShoppingCartPos In oShoppingCart.Positions()
+        For Each oShoppingCartPos In oShoppingCart.Positions
             ' Only positions that belong to the configured cart are summed.
             If (oShoppingCartPos.Members.lProp("CartID") = lCartStatusID) Then
-                csSingle = oShoppingCartPos.gcGetPrice(oInfo.oClientInfo, lCustomerID)
+                csSingle = oShoppingCartPos.gcGetPrice(oInfo.oClientInfo, lCustomerID, False)
                 oInfo.oCMSInfos.Prop("ShoppingCart_SumComplete") = oInfo.oCMSInfos.cProp("ShoppingCart_SumComplete") + csSingle
                 ' Every matching position counts toward SumComplete. Positions with
                 ' Hidden_Additional = 0 go to SumPositions and the rest go to SumAdditionals. For
@@ -321,9 +321,9 @@ Implements wfICMSAddin.ICMSAddinInit
             '*****************************************************************
             'TRANSLATION
             '-----------
-            sErrTextAGB = gsTranslateUserLanguage(oInfo.oClientInfo, sErrTextAGB, oInfo.sLanguage(), gsTranslationCategory(oInfo, wfEnumTranslationCategory.wfTCShoppingCart, lSiteTypeID))
-            sErrTextWRR = gsTranslateUserLanguage(oInfo.oClientInfo, sErrTextWRR, oInfo.sLanguage(), gsTranslationCategory(oInfo, wfEnumTranslationCategory.wfTCShoppingCart, lSiteTypeID))
-            sErrTextProducts = gsTranslateUserLanguage(oInfo.oClientInfo, sErrTextProducts, oInfo.sLanguage(), gsTranslationCategory(oInfo, wfEnumTranslationCategory.wfTCShoppingCart, lSiteTypeID))
+            sErrTextAGB = gsTranslateUserLanguage(oInfo.oClientInfo, sErrTextAGB, oInfo.sLanguage, gsTranslationCategory(oInfo, wfEnumTranslationCategory.wfTCShoppingCart, lSiteTypeID))
+            sErrTextWRR = gsTranslateUserLanguage(oInfo.oClientInfo, sErrTextWRR, oInfo.sLanguage, gsTranslationCategory(oInfo, wfEnumTranslationCategory.wfTCShoppingCart, lSiteTypeID))
+            sErrTextProducts = gsTranslateUserLanguage(oInfo.oClientInfo, sErrTextProducts, oInfo.sLanguage, gsTranslationCategory(oInfo, wfEnumTranslationCategory.wfTCShoppingCart, lSiteTypeID))
             '*****************************************************************
             'CHECK ALL
             '----------
@@ -337,7 +337,7 @@ Implements wfICMSAddin.ICMSAddinInit
             End If
             If (Not (sErrorText = "")) Then
                 sErrorText = gsTranslateUserLanguage(
-                    oInfo.oClientInfo, sErrorText, oInfo.sLanguage(),
+                    oInfo.oClientInfo, sErrorText, oInfo.sLanguage,
                     gsTranslationCategory(oInfo, wfEnumTranslationCategory.wfTCShoppingCart, lSiteTypeID))
             Else
 
@@ -377,7 +377,7 @@ Implements wfICMSAddin.ICMSAddinInit
         End If
 
         If Not (sErrorText = "") Then
-            sErrorText = gsTranslateUserLanguage(oInfo.oClientInfo, sErrorText, oInfo.sLanguage(), gsTranslationCategory(oInfo, wfEnumTranslationCategory.wfTCShoppingCart, lSiteTypeID))
+            sErrorText = gsTranslateUserLanguage(oInfo.oClientInfo, sErrorText, oInfo.sLanguage, gsTranslationCategory(oInfo, wfEnumTranslationCategory.wfTCShoppingCart, lSiteTypeID))
         End If
 
         ' This is stored even when empty, so a successful submit clears any earlier error text.

@@ -210,7 +210,7 @@ Public Class ImportSiteGroup
             'Collections aufbauen
             '--------------------
             sRootName = oNodeRecordloop.nodeName
-            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsCMSTransfer", "CMSTable=" & gsStr2Sql(sRootName), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+            oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsCMSTransfer", "CMSTable=" & gsStr2Sql(sRootName), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             For Each oNode In oNodeRecordloop.selectNodes("RECORD")
                 If Not oRecordset.EOF Then
@@ -347,7 +347,7 @@ Public Class ImportSiteGroup
             ' case-sensitive; the data view test is not.
             If Not bPrint And Not bDataview And Not bInfoPrint And Not bMainInfo Then
 
-                oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsCMSTransfer", "CMSTable=" & gsStr2Sql(sRootName), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+                oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsCMSTransfer", "CMSTable=" & gsStr2Sql(sRootName), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                 If Not oRecordset.EOF Then
                     sKeyField = oRecordset.Item("KeyField").sValue
 
@@ -640,8 +640,8 @@ Public Class ImportSiteGroup
                                 ' back from the target row, so preserved local changes are what
                                 ' gets published.
                                 If sSearchEngineKey <> "" Then
-                                    If DataMethods.gbDBExists(oClientInfo, "PageName", "tdCMSDirectPage", "PageName=" & gsStr2Sql(sSearchEngineKey) & " and DatabaseName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase), PublicEnums.wfEnumDataSources.wfDataSourceData) Then
-                                        DataMethods2.glDBDelete(oClientInfo, "tdCMSDirectPage", "PageName=" & gsStr2Sql(sSearchEngineKey) & " and DatabaseName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase), PublicEnums.wfEnumDataSources.wfDataSourceData)
+                                    If DataMethods.gbDBExists(oClientInfo, "PageName", "tdCMSDirectPage", "PageName=" & gsStr2Sql(sSearchEngineKey) & " and DatabaseName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
+                                        DataMethods2.glDBDelete(oClientInfo, "tdCMSDirectPage", "PageName=" & gsStr2Sql(sSearchEngineKey) & " and DatabaseName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                                     End If
                                     ' Group entries carry SiteID 0; site entries below carry
                                     ' SiteGroupID 0.
@@ -650,7 +650,7 @@ Public Class ImportSiteGroup
                                     sSQL = Replace(sSQL, "$2$", sTargetID)
                                     sSQL = Replace(sSQL, "$3$", gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase))
                                     sSQL = Replace(sSQL, "$4$", gsStr2Sql(sDirectSearchCategory))
-                                    DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData)
+                                    DataMethods2.glDBExecute(oClientInfo, sSQL, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                                 End If
                             End If
                             If sRootName = "tdCMSSites" Then
@@ -664,15 +664,15 @@ Public Class ImportSiteGroup
                                     sSearchEngineKey = DataMethods.gsGetDBValue(oClientInfo, "SearchEngineKey", "tdCMSSites", "SiteID=" & glCInt(sTargetID))
                                     sDirectSearchCategory = DataMethods.gsGetDBValue(oClientInfo, "DirectCategoryName", "tdCMSSiteGroups", "SiteGroupID=" & glCInt(sTargetID))
                                     If sSearchEngineKey <> "" Then
-                                        If DataMethods.gbDBExists(oClientInfo, "PageName", "tdCMSDirectPage", "PageName=" & gsStr2Sql(sSearchEngineKey) & " and DatabaseName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase), PublicEnums.wfEnumDataSources.wfDataSourceData) Then
-                                            DataMethods2.glDBDelete(oClientInfo, "tdCMSDirectPage", "PageName=" & gsStr2Sql(sSearchEngineKey) & " and DatabaseName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase), PublicEnums.wfEnumDataSources.wfDataSourceData)
+                                        If DataMethods.gbDBExists(oClientInfo, "PageName", "tdCMSDirectPage", "PageName=" & gsStr2Sql(sSearchEngineKey) & " and DatabaseName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
+                                            DataMethods2.glDBDelete(oClientInfo, "tdCMSDirectPage", "PageName=" & gsStr2Sql(sSearchEngineKey) & " and DatabaseName=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                                         End If
                                         sSQL = "INSERT tdCMSDirectPage(PageName,CategoryPath,SiteID,SiteGroupID,DatabaseName,DirectCategoryName)VALUES($1$,NULL,$2$,0,$3$,$4$)"
                                         sSQL = Replace(sSQL, "$1$", gsStr2Sql(sSearchEngineKey))
                                         sSQL = Replace(sSQL, "$2$", sTargetID)
                                         sSQL = Replace(sSQL, "$3$", gsStr2Sql(oClientInfo.oClientProperties.sCurrentDatabase))
                                         sSQL = Replace(sSQL, "$4$", gsStr2Sql(sDirectSearchCategory))
-                                        DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData)
+                                        DataMethods2.glDBExecute(oClientInfo, sSQL, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                                     End If
                                 End If
                             End If
@@ -754,7 +754,7 @@ Public Class ImportSiteGroup
         ' the new designer whose section XML is transferred into the layout.
         For Each sTargetID In mcolLayouts
             lDesignerID = DataMethods.glGetDBValue(oClientInfo, "DesignerID", "tdCMSLayouts", "LayoutID=" & sTargetID, 0)
-            testweise = dorrador.BusinessTasks.PrintServices.Section.gsGetSectionXML(oClientInfo, "0", lDesignerID)
+            testweise = dorrador.BusinessTasks.PrintServices.Section.gsGetSectionXML(oClientInfo, 0, lDesignerID)
 
             dorrador.BusinessTasks.CMS.CMSBaseUpdates.Layouts.gbTransferLayoutContent(oClientInfo, testweise, glCInt(sTargetID))
         Next

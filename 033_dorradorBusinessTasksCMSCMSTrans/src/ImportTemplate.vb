@@ -61,7 +61,7 @@ Public Class ImportTemplate
                              ByVal lMainLayoutContentTypeID As Integer, _
                              ByVal sTemplate As String) As Boolean
 
-        Dim sTemplatePath As String = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "TemplatePath", "tsCMSContentTemplates", "TemplateName=" & dorrador.Sys.Data.DataTools.gsStr2Sql(sTemplate), String.Empty, PublicEnums.wfEnumDataSources.wfDataSourceData)
+        Dim sTemplatePath As String = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "TemplatePath", "tsCMSContentTemplates", "TemplateName=" & dorrador.Sys.Data.DataTools.gsStr2Sql(sTemplate), String.Empty, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Dim oXml As New dorrador.Sys.Xml.XmlDocument()
 
 
@@ -162,7 +162,7 @@ Public Class ImportTemplate
                             "*", _
                             "tsCMSTransfer", _
                             "CMSTable=" & dorrador.Sys.Data.DataTools.gsStr2Sql(sTempTable), , , _
-                            PublicEnums.wfEnumDataSources.wfDataSourceData)
+                            dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             For Each oNode In oTableNode.selectNodes("RECORD")
 
@@ -200,7 +200,7 @@ Public Class ImportTemplate
                                 ' The layout mapping is kept here too, for rewriting "Design:"
                                 ' references in print designs.
                                 If Not moLayouts.bPropExists("ID" & oRecord2.text) Then
-                                    moLayouts.set_Prop("ID" & oRecord2.text, sSubKeyValue)
+                                    moLayouts.Prop("ID" & oRecord2.text) = sSubKeyValue
                                 End If
 
                             Case "SiteID"
@@ -246,7 +246,7 @@ Public Class ImportTemplate
                                         ' The content type mapping is kept here too, for
                                         ' rewriting content prefixes in print designs.
                                         If Not moContentTypes.bPropExists("ID" & oRecord2.text) Then
-                                            moContentTypes.set_Prop("ID" & oRecord2.text, sSubKeyValue)
+                                            moContentTypes.Prop("ID" & oRecord2.text) = sSubKeyValue
                                         End If
                                     End If
                                 Else
@@ -301,7 +301,7 @@ NextSubTable:
                                 "*", _
                                 "tsCMSTransfer", _
                                 "CMSTable=" & dorrador.Sys.Data.DataTools.gsStr2Sql(sTempTable), , , _
-                                PublicEnums.wfEnumDataSources.wfDataSourceData)
+                                dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                 If Not rs.EOF Then
                     sKeyField = rs("KeyField").sValue
@@ -418,7 +418,7 @@ NextSubTable:
                                 rsTargetGrp = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tdCMSSiteGroups WHERE 1=2")
 
                                 For Each oRecord2 In oXmlRecord.documentElement.childNodes
-                                    oDynObj.set_Prop(oRecord2.nodeName, oRecord2.text)
+                                    oDynObj.Prop(oRecord2.nodeName) = oRecord2.text
                                 Next
 
                                 Dim lSiteGroupID As Integer
@@ -570,7 +570,7 @@ myNext1:
         ' after all Print nodes are imported, so this must follow the table loop.
         For Each sTargetDesignerID As String In mcolLayouts
             lDesgnSectionID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DesignerID", "tdCMSLayouts", "LayoutID=" & sTargetDesignerID, 0)
-            sSection = dorrador.BusinessTasks.PrintServices.Section.gsGetSectionXML(oClientInfo, "0", lDesgnSectionID)
+            sSection = dorrador.BusinessTasks.PrintServices.Section.gsGetSectionXML(oClientInfo, 0, lDesgnSectionID)
             dorrador.BusinessTasks.CMS.CMSBaseUpdates.Layouts.gbTransferLayoutContent(oClientInfo, sSection, glCInt(sTargetDesignerID))
         Next
 

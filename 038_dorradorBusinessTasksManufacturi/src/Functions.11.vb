@@ -51,7 +51,7 @@ Partial Public Class Functions
 		rsSubPO = Nothing
 		rsPO = Nothing
 		Select Case lPosTypeID
-			Case Components.PublicEnums.wfEnumComponentPosTypes.PosTypeProduct
+			Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial
 				' convert(money,0) only creates a writable CalcQuantity column that the loop
 				' below fills. Product and primary product positions join tdProducts, work
 				' process positions join tdWorkProcesses, and all are sorted by PosIndex.
@@ -59,12 +59,12 @@ Partial Public Class Functions
 									 	"tdProductionOrderPositions pop,tdProducts p,tdComponentPosTypes cpt", _
 									 	"cpt.ComponentPosTypeID=pop.ComponentPosTypeID AND ProductID=ReferenceKeyID AND ProductionOrderID=" & lProductionOrderID & " AND cpt.ComponentPosTypeID=" & lPosTypeID, _
 									 	"", "PosIndex")
-			Case Components.PublicEnums.wfEnumComponentPosTypes.PosTypeWorkProcess
+			Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosWorkProcess
 				rsPO = grsGetDBRecordset(oClientInfo, "cpt.DescriptionText,pop.*,wp.*,convert(money,0) as CalcQuantity", _
 									 	"tdProductionOrderPositions pop,tdWorkProcesses wp,tdComponentPosTypes cpt", _
 									 	"cpt.ComponentPosTypeID=pop.ComponentPosTypeID AND WorkProcessID=ReferenceKeyID AND ProductionOrderID=" & lProductionOrderID & " AND cpt.ComponentPosTypeID=" & lPosTypeID, _
 									 	"", "PosIndex")
-			Case Components.PublicEnums.wfEnumComponentPosTypes.PosTypePrimaryProduct
+			Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent
 				rsPO = grsGetDBRecordset(oClientInfo, "cpt.DescriptionText,pop.*,p.*,convert(money,0) as CalcQuantity", _
 									 	"tdProductionOrderPositions pop,tdProducts p,tdComponentPosTypes cpt", _
 									 	"cpt.ComponentPosTypeID=pop.ComponentPosTypeID AND ProductID=ReferenceKeyID AND ProductionOrderID=" & lProductionOrderID & " AND cpt.ComponentPosTypeID=" & lPosTypeID, _
@@ -451,14 +451,14 @@ Partial Public Class Functions
 													 ByVal dtFinalizeDate As Date) As Boolean
 		Dim bRetVal As Boolean						'Der Erfolgsstatus
 
-		Dim oEventObj As New Tools.DynamicObject
+		Dim oEventObj As New Sys.Tools.DynamicObject
 		Dim strReport As String = ""
 		Dim rsMO As Recordset
 
 		Try
 			'Eventprocessing Start
-			oEventObj.set_Prop("ProductionOrderID", lProductionOrderID)
-			oEventObj.set_Prop("FinalizeDate", dtFinalizeDate)
+			oEventObj.Prop("ProductionOrderID") = lProductionOrderID
+			oEventObj.Prop("FinalizeDate") = dtFinalizeDate
 
 			' A before-event handler can veto. The order then stays untouched, an error is
 			' added and False is returned.
@@ -502,7 +502,7 @@ Partial Public Class Functions
 			End If
 
 			'Eventprocessing
-			oEventObj.set_Prop("Finalized", bRetVal)
+			oEventObj.Prop("Finalized") = bRetVal
 
 			' A failing after-event only adds an error; the return value keeps the outcome of
 			' the finalization.
@@ -578,7 +578,7 @@ functionReturn:
 													  dtFinalizeDate) Then
 
 					' Only work process positions own workplan positions with resource plans.
-					If rsPO.Fields("ComponentPosTypeID").lValue = Components.PublicEnums.wfEnumComponentPosTypes.PosTypeWorkProcess Then
+					If rsPO.Fields("ComponentPosTypeID").lValue = Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosWorkProcess Then
 
 						rsWPP = grsGetDBRecordset(oClientInfo, "*", "tdWorkplanPositions", _
 												"ProductionOrderPosID=" & rsPO.Fields("ProductionOrderPosID").lValue, _
@@ -614,7 +614,7 @@ functionReturn:
 										' allocation is left unchanged.
 										If objCal.bInit(oClientInfo, rsRAL.Fields("CalendarID").lValue, rsRAL.Fields("AllocationID").lValue) Then
 											objCal.AllocTo = dtFinalizeDate
-											objCal.bMove()
+											objCal.bMove(Resources.Calendar.wfEnumCalMoving.forwards)
 										End If
 									End If
 

@@ -213,7 +213,7 @@ Partial Public Class Functions
             Dim oPOMembers As Sys.Tools.Collection
             Dim oPOMember As Sys.Tools.DynamicObject
             ' Only process positions of the order are examined.
-            oPOMembers = gcolGetPlainProductionOrderMembers(oClientInfo, lProductionOrderID, 1, PublicEnums.wfEnumComponentPosTypes.typProcess, True, False)
+            oPOMembers = gcolGetPlainProductionOrderMembers(oClientInfo, lProductionOrderID, 1, wfEnumComponentPosTypes.wfComponentPosWorkProcess, True, False)
             If Not oPOMembers Is Nothing Then
 
                 Dim lOrderID As Integer

@@ -164,7 +164,7 @@ Partial Public Class Functions
             Dim lID As Integer
 
             If lHistoryID = 0 Then
-                lHistoryID = oClientInfo.oSessionCache.glGetValue("ProductionOrders", "Functions", "HistoryID")
+                lHistoryID = oClientInfo.oSessionCache.glGetValue("ProductionOrders", "Functions", "HistoryID", 0)
                 If lHistoryID = 0 Then
                     lHistoryID = glCreateProductionOrderHistory(oClientInfo)
                 End If
@@ -223,7 +223,7 @@ Partial Public Class Functions
             ' An unknown or empty history is reported through oErrors as well as the log.
             If rsHistory.EOF Then
                 gbResetStateHistory = False
-                oClientInfo.oErrors.bAdd(PublicEnums.wfEnumErrorNumbers.ebErrorMain, "wfProductionOrders.Functions.gbResetStateHistory -> No PA-History found HistoryID:" & lHistoryID, "")
+                oClientInfo.oErrors.bAdd(0, "wfProductionOrders.Functions.gbResetStateHistory -> No PA-History found HistoryID:" & lHistoryID, "")
                 oClientInfo.LogSysEvent("wfProductionOrders.Functions.gbResetStateHistory -> No PA-History found HistoryID:" & lHistoryID)
                 Exit Function
             End If
@@ -372,7 +372,7 @@ Partial Public Class Functions
                             End If
 
                             Dim oStockSessionPos As New Stock.StockMain.StockSessionPos()
-                            oStockSessionPos.oProperties.set_Prop("PosID", lStockSessionPosID)
+                            oStockSessionPos.oProperties.Prop("PosID") = lStockSessionPosID
 
                             ' The failure reason is taken from oClientInfo.oErrors.
                             If Not oStockSessionPos.bRemovePositionDirect(oClientInfo) Then

@@ -166,7 +166,7 @@ Partial Public Class Functions
                         ' With no row for this state, the quantity is offset against the rows
                         ' of the position's planning-out states, in recordset order, until it
                         ' is used up.
-                        Dim nOutProductionStateID As Integer = glGetProductionStateID(oClientInfo, False, PublicEnums.wfEnumComponentPosTypes.wfNormal, wfEnumProductionStateTypes.wfPlanningOut)
+                        Dim nOutProductionStateID As Integer = glGetProductionStateID(oClientInfo, False, wfEnumComponentPosTypes.wfComponentPosMaterial, wfEnumProductionStateTypes.wfPlanningOut)
 
                         Dim rsDel As Recordset = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositionStates", "StateID=" & nOutProductionStateID & " and ProductionOrderPosID=" & lProductionOrderPosID)
 

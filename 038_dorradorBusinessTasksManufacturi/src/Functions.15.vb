@@ -106,7 +106,7 @@ Partial Public Class Functions
                 Return "Error$!$Die Produktionsauftragsposition wurde nicht gefunden"
             Else
                 'Texte und grüne Pfeile auslassen
-                If rs.Fields("ComponentPosTypeID").lValue = ComponentFunctions.wfEComponentType.CTTextSection Then
+                If rs.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosText Then
                     Return "OK"
                 End If
             End If
@@ -265,7 +265,7 @@ Partial Public Class Functions
                                                 "ProductionOrderID=" & lProductionOrderID)
 
                                                 'Komponente immer aktuellum Stueckzahlberechnen
-                                                If rs.Fields("ComponentPosTypeID").lValue = ComponentFunctions.wfEComponentType.CTComponent Then
+                                                If rs.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosComponent Then
                                                     cStateCalcPrice = gcGetProductStockMovementPrice(oClientInfo, rs.Fields("ReferenceKeyID").lValue, rs.Fields("ReferenceKeyVariantID").lValue, lOrderDivisionNr) * (cStateQuantity)
                                                 End If
                                             End If
@@ -282,7 +282,7 @@ Partial Public Class Functions
                                             ' main warehouse for that direction.
                                             If lInWarehouseID = 0 Then
                                                 'Informationen aus der ProductionOrderPosition holen (Wird von wh_ADD... System benötigt und gesetzt)
-                                                lInWarehouseID = oClientInfo.oSessionCache.glGetValue("ProductionOrderPosition", "Functions", "InWarehouseID")
+                                                lInWarehouseID = oClientInfo.oSessionCache.glGetValue("ProductionOrderPosition", "Functions", "InWarehouseID", 0)
                                                 If lInWarehouseID = 0 Then
                                                     lInWarehouseID = glGetMainWarehouseID(oClientInfo, rs.Fields("ReferenceKeyID").lValue, rs.Fields("ReferenceKeyVariantID").lValue, wfEnumStockMovements.wfIN)
                                                 End If
@@ -290,7 +290,7 @@ Partial Public Class Functions
 
                                             If lOutWarehouseID = 0 Then
                                                 'Informationen aus der ProductionOrderPosition holen (Wird von wh_ADD... System benötigt und gesetzt)
-                                                lOutWarehouseID = oClientInfo.oSessionCache.glGetValue("ProductionOrderPosition", "Functions", "OutWarehouseID")
+                                                lOutWarehouseID = oClientInfo.oSessionCache.glGetValue("ProductionOrderPosition", "Functions", "OutWarehouseID", 0)
                                                 If lOutWarehouseID = 0 Then
                                                     lOutWarehouseID = glGetMainWarehouseID(oClientInfo, rs.Fields("ReferenceKeyID").lValue, rs.Fields("ReferenceKeyVariantID").lValue, wfEnumStockMovements.wfOUT)
                                                 End If
@@ -538,7 +538,7 @@ Partial Public Class Functions
             Dim lInWarehouseID As Integer
 
             ' Orders already in a final state are reported as "OK" and left untouched.
-            Dim bProductionOrderStateIsFinal As Boolean = gbIsProductionOrderStateFinal(oClientInfo, lProductionOrderID)
+            Dim bProductionOrderStateIsFinal As Boolean = gbIsProductionOrderStateFinal(oClientInfo, lProductionOrderID, 0)
             If bProductionOrderStateIsFinal = True Then
                 Return "OK"
             End If
@@ -683,7 +683,7 @@ Partial Public Class Functions
                                     ' ProductionOrder.
                                     If lInWarehouseID = 0 Then
                                         'Informationen aus der ProductionOrderPosID holen (Wird von wh_ADD... System benötigt und gesetzt)
-                                        lInWarehouseID = oClientInfo.oSessionCache.glGetValue("ProductionOrder", "Functions", "InWarehouseID")
+                                        lInWarehouseID = oClientInfo.oSessionCache.glGetValue("ProductionOrder", "Functions", "InWarehouseID", 0)
                                         If lInWarehouseID = 0 Then
                                             lInWarehouseID = glGetMainWarehouseID(oClientInfo, rs.Fields("ProductID").lValue, rs.Fields("VariantID").lValue, wfEnumStockMovements.wfIN)
                                         End If
@@ -691,7 +691,7 @@ Partial Public Class Functions
 
                                     If lOutWarehouseID = 0 Then
                                         'Informationen aus der ProductionOrderPosID holen (Wird von wh_ADD... System benötigt und gesetzt)
-                                        lOutWarehouseID = oClientInfo.oSessionCache.glGetValue("ProductionOrder", "Functions", "OutWarehouseID")
+                                        lOutWarehouseID = oClientInfo.oSessionCache.glGetValue("ProductionOrder", "Functions", "OutWarehouseID", 0)
                                         If lOutWarehouseID = 0 Then
                                             lOutWarehouseID = glGetMainWarehouseID(oClientInfo, rs.Fields("ProductID").lValue, rs.Fields("VariantID").lValue, wfEnumStockMovements.wfOUT)
                                         End If

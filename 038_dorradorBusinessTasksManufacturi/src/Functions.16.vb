@@ -86,7 +86,7 @@ Partial Public Class Functions
         Dim sDeleteSQL As String = ""
         Try
             ' lStateID 0, which is also the default, removes every state of the position.
-            If Nz(lStateID) <> 0 Then
+            If lStateID <> 0 Then
                 sAdditionalSQL = " AND StateID=" & lStateID
             Else
                 sAdditionalSQL = ""
@@ -336,12 +336,12 @@ Partial Public Class Functions
                 lLevel = lLevel + 1
                 oNewMember = New DynamicObject
                 For Each colProperty In rsTracing.Fields
-                    oNewMember.set_Prop(colProperty.Name, colProperty.Value)
+                    oNewMember.Prop(colProperty.Name) = colProperty.Value
                 Next
 
                 ' Top-level members are numbered "1.", "2." and so on. The same text is passed on
                 ' as the prefix for the nested members.
-                oNewMember.set_Prop("Level", lLevel & ".")
+                oNewMember.Prop("Level") = lLevel & "."
 
                 lTargetProductionOrderID = rsTracing.Fields("TargetProductionOrderID").lValue
                 lSourceProductionOrderPosID = rsTracing.Fields("SourceProductionOrderPosID").lValue
@@ -359,74 +359,74 @@ Partial Public Class Functions
 
 
                 If rsTracing.Fields("TargetVariantID").lValue <> Nothing Then
-                    oNewMember.set_Prop("TargetVariantDesc",
+                    oNewMember.Prop("TargetVariantDesc") =
                                         gsGetDBValue(oClientInfo, "VariantDesc",
                                                      "tdProductVariants",
-                                                     "VariantID=" & rsTracing.Fields("TargetVariantID").lValue, , wfEnumDataSources.wfDataSourceData))
+                                                     "VariantID=" & rsTracing.Fields("TargetVariantID").lValue, , wfEnumDataSources.wfDataSourceData)
                 Else
-                    oNewMember.set_Prop("TargetVariantDesc", "")
+                    oNewMember.Prop("TargetVariantDesc") = ""
                 End If
 
                 If rsTracing.Fields("SourceVariantID").lValue <> Nothing Then
-                    oNewMember.set_Prop("SourceVariantDesc",
+                    oNewMember.Prop("SourceVariantDesc") =
                                         gsGetDBValue(oClientInfo, "VariantDesc",
                                                      "tdProductVariants",
-                                                     "VariantID=" & rsTracing.Fields("SourceVariantID").lValue, , wfEnumDataSources.wfDataSourceData))
+                                                     "VariantID=" & rsTracing.Fields("SourceVariantID").lValue, , wfEnumDataSources.wfDataSourceData)
                 Else
-                    oNewMember.set_Prop("SourceVariantDesc", "")
+                    oNewMember.Prop("SourceVariantDesc") = ""
                 End If
 
 
                 ' Serial numbers are matched on ident group, variant and product together, so a
                 ' missing product ID finds no row.
                 If rsTracing.Fields("TargetIdentGroup").lValue <> Nothing Then
-                    oNewMember.set_Prop("TargetSerialNumber",
+                    oNewMember.Prop("TargetSerialNumber") =
                                         gsGetDBValue(oClientInfo, "SerialNumber",
                                                      "tdSerialNumbers",
                                                      "IdentGroup=" & rsTracing.Fields("TargetIdentGroup").lValue &
                                                      " AND VariantID=" & rsTracing.Fields("TargetVariantID").lValue &
-                                                     " AND ProductID=" & lTargetProductID))
+                                                     " AND ProductID=" & lTargetProductID)
                 Else
-                    oNewMember.set_Prop("TargetSerialNumber", "")
+                    oNewMember.Prop("TargetSerialNumber") = ""
                 End If
 
                 If rsTracing.Fields("SourceIdentGroup").lValue <> Nothing Then
-                    oNewMember.set_Prop("SourceSerialNumber",
+                    oNewMember.Prop("SourceSerialNumber") =
                                         gsGetDBValue(oClientInfo, "SerialNumber",
                                                      "tdSerialNumbers",
                                                      "IdentGroup=" & rsTracing.Fields("SourceIdentGroup").lValue &
                                                      " AND VariantID=" & rsTracing.Fields("SourceVariantID").lValue &
-                                                     " AND ProductID=" & lSourceProductID))
+                                                     " AND ProductID=" & lSourceProductID)
                 Else
-                    oNewMember.set_Prop("SourceSerialNumber", "")
+                    oNewMember.Prop("SourceSerialNumber") = ""
                 End If
 
-                oNewMember.set_Prop("TargetOrderNumber",
+                oNewMember.Prop("TargetOrderNumber") =
                                 gsGetDBValue(oClientInfo, "OrderNumber",
                                              "tdProductionOrders",
-                                             "ProductionOrderID=" & rsTracing.Fields("TargetProductionOrderID").lValue, , wfEnumDataSources.wfDataSourceData))
+                                             "ProductionOrderID=" & rsTracing.Fields("TargetProductionOrderID").lValue, , wfEnumDataSources.wfDataSourceData)
 
-                oNewMember.set_Prop("SourceOrderNumber",
+                oNewMember.Prop("SourceOrderNumber") =
                                 gsGetDBValue(oClientInfo, "OrderNumber",
                                              "tdProductionOrders",
-                                             "ProductionOrderID=" & rsTracing.Fields("SourceProductionOrderID").lValue, , wfEnumDataSources.wfDataSourceData))
+                                             "ProductionOrderID=" & rsTracing.Fields("SourceProductionOrderID").lValue, , wfEnumDataSources.wfDataSourceData)
 
                 If rsTracing.Fields("TargetProductionOrderID").lValue <> Nothing Then
-                    oNewMember.set_Prop("TargetPosDesc",
+                    oNewMember.Prop("TargetPosDesc") =
                                         gsGetDBValue(oClientInfo, "DescriptionText",
                                                      "tdProductionOrderPositions",
-                                                     "ProductionOrderPosID=" & rsTracing.Fields("TargetProductionOrderPosID").lValue, , wfEnumDataSources.wfDataSourceData))
+                                                     "ProductionOrderPosID=" & rsTracing.Fields("TargetProductionOrderPosID").lValue, , wfEnumDataSources.wfDataSourceData)
                 Else
-                    oNewMember.set_Prop("TargetPosDesc", "")
+                    oNewMember.Prop("TargetPosDesc") = ""
                 End If
 
                 If rsTracing.Fields("SourceProductionOrderID").lValue <> Nothing Then
-                    oNewMember.set_Prop("SourcePosDesc",
+                    oNewMember.Prop("SourcePosDesc") =
                                         gsGetDBValue(oClientInfo, "DescriptionText",
                                                      "tdProductionOrderPositions",
-                                                     "ProductionOrderPosID=" & rsTracing.Fields("SourceProductionOrderPosID").lValue, , wfEnumDataSources.wfDataSourceData))
+                                                     "ProductionOrderPosID=" & rsTracing.Fields("SourceProductionOrderPosID").lValue, , wfEnumDataSources.wfDataSourceData)
                 Else
-                    oNewMember.set_Prop("SourcePosDesc", "")
+                    oNewMember.Prop("SourcePosDesc") = ""
                 End If
 
                 colTracing.Add(oNewMember)

@@ -33,6 +33,13 @@ Partial Public Class Functions
         wfIN = 1
         wfOUT = 2
         wfMOVE = 3
+        wfSTOCKMOVEMENT = 3
+        ' Movement types (tdStockMovementTypes) that gbStockMovement books: 18 takes out, 19 puts
+        ' in with a price, 2 transfers.
+        wfProduced = 18
+        wfPoduced2 = 19
+        wfPoduced3 = 2
+        wfScrapIN = 19
     End Enum
 
     ''' <summary>
@@ -71,7 +78,7 @@ Partial Public Class Functions
         Dim oProductionOrderMember As Sys.Tools.DynamicObject
         Dim rsData As Sys.Data.Recordset
         Try
-            rsData = oClientInfo.grsGetDBRecordset("*", "tdProductionOrderSerialChargeReferences", _
+            rsData = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderSerialChargeReferences", _
                                               "TargetProductionOrderID=" & lTargetProductionOrderID _
                                               & " AND TargetProductionOrderPosID=" & lTargetProductionOrderPosID _
                                               & " AND TargetVariantID=" & lTargetVariantID _
@@ -193,7 +200,7 @@ EndOfFunction:
         Dim colMembers As Sys.Tools.Collection, rsData As Sys.Data.Recordset
 
         Try
-            rsData = oClientInfo.grsGetDBRecordset("*", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID)
+            rsData = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID)
             ' Nothing means the order does not exist or an error occurred. An empty collection
             ' means the order exists but nothing was listed.
             If rsData.EOF Then
@@ -251,12 +258,12 @@ EndOfFunction:
                 If bRootCall Then
                     ' SubProductionOrderPosID holds the first child position, or is empty when
                     ' there is none; the recursion below only tests it for nonzero.
-                    rsData = oClientInfo.grsGetDBRecordset("*, (select top 1 productionorderposid from tdProductionOrderPositions as possub where possub.ParentID=tdProductionOrderPositions.productionorderposid) as SubProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderID=" & lParentID & " AND ParentID=0 ", , "PosIndex", wfEnumDataSources.wfDataSourceData)
+                    rsData = grsGetDBRecordset(oClientInfo, "*, (select top 1 productionorderposid from tdProductionOrderPositions as possub where possub.ParentID=tdProductionOrderPositions.productionorderposid) as SubProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderID=" & lParentID & " AND ParentID=0 ", , "PosIndex", wfEnumDataSources.wfDataSourceData)
                 Else
-                    rsData = oClientInfo.grsGetDBRecordset("*, (select top 1 productionorderposid from tdProductionOrderPositions as possub where possub.ParentID=tdProductionOrderPositions.productionorderposid) as SubProductionOrderPosID", "tdProductionOrderPositions", "ParentID=" & lParentID, , "PosIndex", wfEnumDataSources.wfDataSourceData)
+                    rsData = grsGetDBRecordset(oClientInfo, "*, (select top 1 productionorderposid from tdProductionOrderPositions as possub where possub.ParentID=tdProductionOrderPositions.productionorderposid) as SubProductionOrderPosID", "tdProductionOrderPositions", "ParentID=" & lParentID, , "PosIndex", wfEnumDataSources.wfDataSourceData)
                 End If
             Else
-                rsData = oClientInfo.grsGetDBRecordset("*, (select top 1 productionorderposid from tdProductionOrderPositions as possub where possub.ParentID=tdProductionOrderPositions.productionorderposid) as SubProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderPosID=" & lParentID & " ORDER BY PosIndex", , , wfEnumDataSources.wfDataSourceData)
+                rsData = grsGetDBRecordset(oClientInfo, "*, (select top 1 productionorderposid from tdProductionOrderPositions as possub where possub.ParentID=tdProductionOrderPositions.productionorderposid) as SubProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderPosID=" & lParentID & " ORDER BY PosIndex", , , wfEnumDataSources.wfDataSourceData)
             End If
 
             Dim lReleasedStateID As Integer
@@ -291,7 +298,7 @@ EndOfFunction:
 
                     oOrderMember.Prop("Entity") = gsGetDBValueCache(oClientInfo, "EntityName", "tdComponentPosTypes", "ComponentPosTypeID=" & rsData.Fields("ComponentPosTypeID").lValue)
 
-                    If rsData.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfCmpPostypeText Then
+                    If rsData.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosText Then
                         oOrderMember.Prop("ReferenceNumber") = rsData.Fields("DescriptionText").sValue
                     Else
                         oOrderMember.Prop("ReferenceNumber") = Components.Functions.gsGetTypeNumber(oClientInfo, rsData.Fields("ComponentPosTypeID").lValue, rsData.Fields("ReferenceKeyID").lValue)
@@ -305,7 +312,7 @@ EndOfFunction:
                     ' Only products and services get names, EAN, last purchase price and stock.
                     ' Other types get a fixed unit text and empty names, and LastPurchasePrice is
                     ' not set on them.
-                    If rsData.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfCmpPostypeProduct Or rsData.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfCmpPostypeService Then
+                    If rsData.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosMaterial Or rsData.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosComponent Then
                         oOrderMember.Prop("ComponentPosUnit") = rsData.Fields("ComponentPosUnit").sValue
                         oOrderMember.Prop("Name1") = gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=" & rsData.Fields("ReferenceKeyID").lValue, , wfEnumDataSources.wfDataSourceData)
                         oOrderMember.Prop("Name2") = gsGetDBValue(oClientInfo, "Name2", "tdProducts", "ProductID=" & rsData.Fields("ReferenceKeyID").lValue, , wfEnumDataSources.wfDataSourceData)
@@ -419,7 +426,7 @@ EndOfFunction:
 
             oProductionOrderMember = New Sys.Tools.DynamicObject
 
-            rsData = oClientInfo.grsGetDBRecordset("*", "tdProductionOrders po INNER JOIN tdComponents c ON po.ComponentID = c.ComponentID INNER JOIN tdProducts p ON c.ProductID = p.ProductID", "ProductionOrderID=" & lProductionOrderID)
+            rsData = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrders po INNER JOIN tdComponents c ON po.ComponentID = c.ComponentID INNER JOIN tdProducts p ON c.ProductID = p.ProductID", "ProductionOrderID=" & lProductionOrderID)
 
             ' An unknown order ID adds nothing and ends that branch.
             If Not rsData.EOF Then
@@ -437,7 +444,7 @@ EndOfFunction:
                 colMembers.Add(oProductionOrderMember)
 
                 ' Sub-orders are the orders whose MainProductionOrderID points at this order.
-                rsDataSub = oClientInfo.grsGetDBRecordset("ProductionOrderID", "tdProductionOrders", "MainProductionOrderID=" & lProductionOrderID)
+                rsDataSub = grsGetDBRecordset(oClientInfo, "ProductionOrderID", "tdProductionOrders", "MainProductionOrderID=" & lProductionOrderID)
 
                 While Not rsDataSub.EOF
 

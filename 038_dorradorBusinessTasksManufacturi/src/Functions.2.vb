@@ -10,18 +10,18 @@ Partial Public Class Functions
     '##ModelId=43DB71DF003C
     Public Shared Function gbDeleteProductionOrderPos(ByVal oClientInfo As Sys.Data.ClientInfo, ByVal lProductionOrderID As Integer _
                                                       , ByVal lProductionOrderPosID As Integer, ByVal lDeleteTypeID As Components.PublicEnums.wfEnumComponentDeleteTypes) As Boolean
-        ' DeleteWithDescendants removes the whole subtree. DeleteAndInsertDescendants moves
+        ' wfWithStructure removes the whole subtree. wfOnlyPosition moves
         ' the direct children up to the position's parent and removes only the position and
         ' its dependent rows.
         Try
             ' Any other delete type deletes nothing and still returns True.
             Select Case lDeleteTypeID
-                Case wfEnumComponentDeleteTypes.DeleteWithDescendants
+                Case wfEnumComponentDeleteTypes.wfWithStructure
                     ' Three arguments resolve to the recursive overload with lParentID 0. That
                     ' overload catches and logs its own errors, and its result is not used
                     ' here.
                     gbDeleteProductionOrderPos(oClientInfo, lProductionOrderID, lProductionOrderPosID)
-                Case wfEnumComponentDeleteTypes.DeleteAndInsertDescendants
+                Case wfEnumComponentDeleteTypes.wfOnlyPosition
                     Dim lindex As Integer
                     Dim lParentID As Integer
                     Dim orsProductionOrderPos As Sys.Data.Recordset

@@ -133,7 +133,7 @@ Partial Public Class Functions
                     ' run to that one position.
                     If (lProductionOrderPosID <> 0 And oMember.lProp("ProductionOrderPosID") = lProductionOrderPosID) Or lProductionOrderPosID = 0 Then
                         Select Case oMember.lProp("ComponentPosTypeID")
-                            Case Components.PublicEnums.wfEnumComponentPosTypes.Method
+                            Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent
                                 If gbIsExternalProduction(oClientInfo, oMember.lProp("ExternalProduction")) Then
                                     If sOldLevel Is Nothing Then
                                         sOldLevel = "&nbsp;"
@@ -173,7 +173,7 @@ Partial Public Class Functions
                                         End If
                                     End If
                                     oPurchaseOrderPos = New PurchaseOrderPos
-                                    oPurchaseOrderPos.gbNew(oClientInfo, wfEnumPurchasePosTypes.Product)
+                                    oPurchaseOrderPos.gbNew(oClientInfo, wfEnumPurchasePosTypes.wfPurchasePosTypeArticle)
                                     gbSetProduct(oClientInfo, oPurchaseOrder, oPurchaseOrderPos, oMember.lProp("ReferenceKeyID"), True)
                                     Dim cQty As Decimal
                                     ' The base quantity is converted into the unit of the
@@ -187,7 +187,7 @@ Partial Public Class Functions
                                     ' -1 is the value of True in Visual Basic.
                                     oPurchaseOrderPos.oMember.Prop("ExternalProduction") = -1
                                     oPurchaseOrderPos.oMember.Prop("PosNumber") = 1
-                                    oPurchaseOrder.Positions.bAdd(oPurchaseOrderPos, -1)
+                                    oPurchaseOrder.Positions.bAdd(oPurchaseOrderPos)
                                 Else
                                     ' A position that is not made outside but is flagged
                                     ' AskExternal gets a sub-order. A new one is created and
@@ -208,7 +208,7 @@ Partial Public Class Functions
                                         End If
                                     End If
                                 End If
-                            Case Components.PublicEnums.wfEnumComponentPosTypes.WorkProcess
+                            Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosWorkProcess
                                 If gbIsExternalProduction(oClientInfo, oMember.lProp("ExternalProduction")) Then
                                     ' Each outside work step always closes the open purchase
                                     ' order and starts its own order.
@@ -254,7 +254,7 @@ Partial Public Class Functions
                                         Exit Function
                                     End If
                                     oPurchaseOrderPos = New PurchaseOrderPos
-                                    oPurchaseOrderPos.gbNew(oClientInfo, wfEnumPurchasePosTypes.Product)
+                                    oPurchaseOrderPos.gbNew(oClientInfo, wfEnumPurchasePosTypes.wfPurchasePosTypeArticle)
                                     gbSetProduct(oClientInfo, oPurchaseOrder, oPurchaseOrderPos, lExtProdID, True)
                                     Dim cQty As Decimal
                                     gbConvertToTargetUnit(oClientInfo, oMember.cProp("CalcBaseQuantity"), oPurchaseOrderPos.oMember.sProp("unit"), lExtProdID, cQty, oPurchaseOrderPos.oMember.sProp("baseunit"))
@@ -263,7 +263,7 @@ Partial Public Class Functions
                                     oPurchaseOrderPos.oMember.Prop("ExternalProduction") = -1
                                     oPurchaseOrderPos.oMember.Prop("PosText") = sText
                                     oPurchaseOrderPos.oMember.Prop("PosNumber") = 1
-                                    oPurchaseOrder.Positions.bAdd(oPurchaseOrderPos, -1)
+                                    oPurchaseOrder.Positions.bAdd(oPurchaseOrderPos)
                                     ' The level of this work step, without "&nbsp;", is stored
                                     ' so that later external method positions under it can be
                                     ' added to this order.
@@ -328,17 +328,17 @@ Partial Public Class Functions
                         ' position of such a type is always reported.
                         bOK = False
                         Select Case oMember.lProp("ComponentPosTypeID")
-                            Case Components.PublicEnums.wfEnumComponentPosTypes.Method
+                            Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent
                                 If oMember.lProp("SupplierID") <> 0 Then
                                     bOK = True
                                 End If
-                            Case Components.PublicEnums.wfEnumComponentPosTypes.External
+                            Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial
                                 If oMember.lProp("SupplierID") <> 0 Then
                                     bOK = True
                                 End If
-                            Case Components.PublicEnums.wfEnumComponentPosTypes.InnerComponent
+                            Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosText
                                 bOK = True
-                            Case Components.PublicEnums.wfEnumComponentPosTypes.WorkProcess
+                            Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosWorkProcess
                                 ' An outside work step needs both a supplier and a product to
                                 ' buy.
                                 If oMember.lProp("SupplierID") <> 0 And oMember.lProp("ExtProductID") <> 0 Then

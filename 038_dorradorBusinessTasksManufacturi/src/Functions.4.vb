@@ -61,7 +61,7 @@ Partial Public Class Functions
                     ' product. For other types ReferenceKeyID is taken as the product.
                     If gbIsExternalProduction(oClientInfo, rs.Fields("ExternalProduction").lValue) Or _
                             rs.Fields("AskExternal").bValue Then
-                        If rs.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfExternalProcess Then
+                        If rs.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosWorkProcess Then
                             '*** check if special supplier for workprocess exists
                             lSupplierID = glGetDBValue(oClientInfo, "SupplierID", "tdWorkProcessExternalProduction", "WorkProcessID=" & rs.Fields("ReferenceKeyID").lValue, 0)
                             lProductID = glGetDBValue(oClientInfo, "ProductID", "tdWorkProcessExternalProduction", "WorkProcessID=" & rs.Fields("ReferenceKeyID").lValue, 0)
@@ -79,8 +79,8 @@ Partial Public Class Functions
 
                     ' Sub-components and products are converted into the base unit of the
                     ' referenced product. Other types keep the quantity as entered.
-                    If rs.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfSubComponent Or _
-                            rs.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfProduct Then
+                    If rs.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosComponent Or _
+                            rs.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosMaterial Then
                         'get component basequantity
                         Call Base.ProductUnits.ProductUnit.gbConvertToBaseUnit(oClientInfo, _
                                                                rs.Fields("Quantity").cValue, _
@@ -103,7 +103,7 @@ Partial Public Class Functions
                         oClientInfo.oErrors.bAdd(0, "Error creating ProductionOrderPos - ComponentID:" & lSrcComponentID & " - ParentID:" & lNewParentID, "", 1, 0)
                     End If
 
-                    If rs.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfSubComponent Then
+                    If rs.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosComponent Then
 
                         ' A sub-component gets its own production order instead of child
                         ' positions. The bill of materials to use is found by product, variant and
@@ -140,7 +140,7 @@ Partial Public Class Functions
                     ' bSetNoStates skips both the start state and the plan costs.
                     If Not bSetNoStates Then
 
-                        Call glSetProductionOrderPosState(oClientInfo, lDestProductionOrderID, lProductOrderPosID, lStateID, cQuantity * cUnitQuantity, , , lProductOrderID, lParentStateID)
+                        Call glSetProductionOrderPosState(oClientInfo, lDestProductionOrderID, lProductOrderPosID, lStateID, cQuantity * cUnitQuantity, 0, , lProductOrderID, lParentStateID)
 
                         '*** Set Plan State for Plan CalculationCosts
                         lPlanStateID = glGetProductionStateID(oClientInfo, False, rs.Fields("ComponentPosTypeID").lValue, wfEnumProductionStateTypes.wfPlanCostState)

@@ -60,16 +60,16 @@ Partial Public Class Functions
 
                     ' Each row gets a fresh event object so handlers see only this row's values.
                     oEP = New DynamicObject
-                    oEP.set_Prop("ProductionOrderID", lProductionOrderID)
-                    oEP.set_Prop("StateID", lStateID)
-                    oEP.set_Prop("Quantity", rsPostState.Fields("Quantity").cValue)
-                    oEP.set_Prop("Validate", bValidate)
-                    oEP.set_Prop("InWarehouseID", lInWarehouseID)
-                    oEP.set_Prop("OutWarehouseID", lOutWarehouseID)
-                    oEP.set_Prop("ScrapVariantXML", sScrapVariantXML)
-                    oEP.set_Prop("ScrapWarehouseID", lScrapWarehouseID)
-                    oEP.set_Prop("ScrapProductID", lScrapProductID)
-                    oEP.set_Prop("ScrapQuantity", cScrapQuantity)
+                    oEP.Prop("ProductionOrderID") = lProductionOrderID
+                    oEP.Prop("StateID") = lStateID
+                    oEP.Prop("Quantity") = rsPostState.Fields("Quantity").cValue
+                    oEP.Prop("Validate") = bValidate
+                    oEP.Prop("InWarehouseID") = lInWarehouseID
+                    oEP.Prop("OutWarehouseID") = lOutWarehouseID
+                    oEP.Prop("ScrapVariantXML") = sScrapVariantXML
+                    oEP.Prop("ScrapWarehouseID") = lScrapWarehouseID
+                    oEP.Prop("ScrapProductID") = lScrapProductID
+                    oEP.Prop("ScrapQuantity") = cScrapQuantity
 
                     ' A vetoing before event returns "" with the error in oErrors.
                     If Not gbRaiseBeforeEventObject(oClientInfo, "ProductionOrder", "SetState", "", oEP, sError) Then
@@ -81,12 +81,12 @@ Partial Public Class Functions
                     ' Before-event handlers may change warehouses and scrap values. They are read
                     ' back into the parameters, so changes carry over to later rows and to the
                     ' scrap booking.
-                    lInWarehouseID = oEP.get_lProp("InWarehouseID")
-                    lOutWarehouseID = oEP.get_lProp("OutWarehouseID")
-                    lScrapProductID = oEP.get_lProp("ScrapProductID")
-                    lScrapWarehouseID = oEP.get_lProp("ScrapWarehouseID")
-                    cScrapQuantity = oEP.get_cProp("ScrapQuantity")
-                    sScrapVariantXML = oEP.get_sProp("ScrapVariantXML")
+                    lInWarehouseID = oEP.lProp("InWarehouseID")
+                    lOutWarehouseID = oEP.lProp("OutWarehouseID")
+                    lScrapProductID = oEP.lProp("ScrapProductID")
+                    lScrapWarehouseID = oEP.lProp("ScrapWarehouseID")
+                    cScrapQuantity = oEP.cProp("ScrapQuantity")
+                    sScrapVariantXML = oEP.sProp("ScrapVariantXML")
 
                     bNoQuantity = (glGetDBValue(oClientInfo, "NoQuantity", "tdProductionStates", "StateID=" & lStateID) <> 0)
 
@@ -116,9 +116,9 @@ Partial Public Class Functions
                                      "Quantity=" & Str(rsPostState.Fields("Quantity").cValue), _
                                      "ProductionOrderStateID=" & lOldStateID) > 0 Then
 
-                            oEP.set_Prop("ProductionOrderStateID", lOldStateID)
-                            oEP.set_Prop("Update", True)
-                            oEP.set_Prop("Insert", False)
+                            oEP.Prop("ProductionOrderStateID") = lOldStateID
+                            oEP.Prop("Update") = True
+                            oEP.Prop("Insert") = False
 
                             If Not gbRaiseAfterEventObject(oClientInfo, "ProductionOrder", "SetState", "", oEP, sError) Then
                                 oClientInfo.oErrors.bAdd(0, sError, "")
@@ -279,10 +279,10 @@ Partial Public Class Functions
 
                                 Call gbSetProposalState(oClientInfo, lProductionOrderID, lStateID, rsPostState.Fields("Quantity").cValue)
 
-                                oEP.set_Prop("ProductionOrderStateID", lOldStateID)
-                                oEP.set_Prop("Update", False)
-                                oEP.set_Prop("Insert", True)
-                                oEP.set_Prop("ProductionOrderStateID", lOldStateID)
+                                oEP.Prop("ProductionOrderStateID") = lOldStateID
+                                oEP.Prop("Update") = False
+                                oEP.Prop("Insert") = True
+                                oEP.Prop("ProductionOrderStateID") = lOldStateID
 
                                 ' On veto the result stays the "OK" set above; the error is only
                                 ' in oErrors.
@@ -348,12 +348,12 @@ Partial Public Class Functions
         Try
             Dim sError As String = ""
             Dim oEP As New DynamicObject
-            oEP.set_Prop("ProductionOrderID", lProductionOrderID)
-            oEP.set_Prop("ScrapVariantXML", sScrapVariantXML)
-            oEP.set_Prop("ScrapWarehouseID", lScrapWarehouseId)
-            oEP.set_Prop("ScrapProductID", lScrapProductID)
-            oEP.set_Prop("ScrapQuantity", cScrapQuantity)
-            oEP.set_Prop("ProductionOrderStateID", lProductionOrderStateID)
+            oEP.Prop("ProductionOrderID") = lProductionOrderID
+            oEP.Prop("ScrapVariantXML") = sScrapVariantXML
+            oEP.Prop("ScrapWarehouseID") = lScrapWarehouseId
+            oEP.Prop("ScrapProductID") = lScrapProductID
+            oEP.Prop("ScrapQuantity") = cScrapQuantity
+            oEP.Prop("ProductionOrderStateID") = lProductionOrderStateID
 
             ' A vetoing handler ends the booking with False.
             If Not gbRaiseBeforeEventObject(oClientInfo, "ProductionOrder", "StockScrap", "", oEP, sError) Then
@@ -361,10 +361,10 @@ Partial Public Class Functions
                 Exit Function
             End If
 
-            lScrapProductID = oEP.get_lProp("ScrapProductID")
-            lScrapWarehouseId = oEP.get_lProp("ScrapWarehouseID")
-            cScrapQuantity = oEP.get_cProp("ScrapQuantity")
-            sScrapVariantXML = oEP.get_sProp("ScrapVariantXML")
+            lScrapProductID = oEP.lProp("ScrapProductID")
+            lScrapWarehouseId = oEP.lProp("ScrapWarehouseID")
+            cScrapQuantity = oEP.cProp("ScrapQuantity")
+            sScrapVariantXML = oEP.sProp("ScrapVariantXML")
 
             ' Handlers can set the quantity to zero to skip the booking.
             If cScrapQuantity <> 0 Then
@@ -397,34 +397,34 @@ Partial Public Class Functions
 
                     Dim oStockSessionPos As New StockSessionPos
                     With oStockSessionPos.oProperties
-                        .set_Prop("SessionID", lStockSessionID)
-                        .set_Prop("ProductID", lScrapProductID)
-                        .set_Prop("SourceWarehouseID", 0)
-                        .set_Prop("TargetWarehouseID", lScrapWarehouseId)
-                        .set_Prop("ReferenceStateID", lProductionOrderStateID)
-                        .set_Prop("TargetWarehouseID", lScrapWarehouseId)
+                        .Prop("SessionID") = lStockSessionID
+                        .Prop("ProductID") = lScrapProductID
+                        .Prop("SourceWarehouseID") = 0
+                        .Prop("TargetWarehouseID") = lScrapWarehouseId
+                        .Prop("ReferenceStateID") = lProductionOrderStateID
+                        .Prop("TargetWarehouseID") = lScrapWarehouseId
                         ' Unit price is the total cost divided by the scrap quantity, e.g. 120 /
                         ' 12 gives 10. The quantity cannot be zero here because of the check
                         ' above.
-                        .set_Prop("Price", cCalcPrice / cScrapQuantity)
-                        .set_Prop("SourceWarehouseID", 0)
-                        .set_Prop("MovementType", wfEnumStockMovements.wfScrapIN)
-                        .set_Prop("Quantity", cScrapQuantity)
-                        .set_Prop("Unit", gsGetDBValue(oClientInfo, "ComponentUnit", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID))
-                        .set_Prop("EditDate", Date.Now)
-                        .set_Prop("MovementDate", Date.Now)
-                        .set_Prop("ReferenceInfo", lProductionOrderID)
-                        .set_Prop("ReferenceEntity", "ProductionOrders")
-                        .set_Prop("PosState", wfEnumProductionOrderPosStates.wfNormal)
+                        .Prop("Price") = cCalcPrice / cScrapQuantity
+                        .Prop("SourceWarehouseID") = 0
+                        .Prop("MovementType") = wfEnumStockMovements.wfScrapIN
+                        .Prop("Quantity") = cScrapQuantity
+                        .Prop("Unit") = gsGetDBValue(oClientInfo, "ComponentUnit", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID)
+                        .Prop("EditDate") = Date.Now
+                        .Prop("MovementDate") = Date.Now
+                        .Prop("ReferenceInfo") = lProductionOrderID
+                        .Prop("ReferenceEntity") = "ProductionOrders"
+                        .Prop("PosState") = Stock.StockMovement.PublicEnums.wfEnumStockPosStates.wfStockPosStateSaved
 
                         If sScrapVariantXML <> "" Then
-                            .set_Prop("ProductInfo", sScrapVariantXML)
+                            .Prop("ProductInfo") = sScrapVariantXML
                         End If
 
                     End With
                     ' On a failed save the partial position is removed. Errors from the removal
                     ' are ignored and the function returns False.
-                    Dim bValidate As Boolean = oStockSessionPos.bSavePositionDirect(oClientInfo, lStockSessionID)
+                    Dim bValidate As Boolean = oStockSessionPos.bSavePositionDirect(oClientInfo, lStockSessionID, Stock.StockMovement.PublicEnums.wfEnumStockProcessModes.modDirect)
                     If bValidate Then
                         gbStockScrapQuantity = True
                     Else

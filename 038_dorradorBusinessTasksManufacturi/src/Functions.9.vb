@@ -82,16 +82,16 @@ Partial Public Class Functions
 
                             Dim oParameters As DynamicObject
                             oParameters = New DynamicObject()
-                            oParameters.set_Prop("OrderPosID", lOrderPosID)
+                            oParameters.Prop("OrderPosID") = lOrderPosID
                             ' The state ID comes from the session cache entry
                             ' ProductionOrders/PosStateAction/PosStateID, not from sResult,
                             ' and is 0 when nothing is stored.
-                            oParameters.set_Prop("PosStateID", oClientInfo.oSessionCache.glGetValue("ProductionOrders", "PosStateAction", "PosStateID", 0))
-                            oParameters.set_Prop("Quantity", cQuantity)
-                            oParameters.set_Prop("ParentFinalQuantity", cParentFinalQuantity)
-                            oParameters.set_Prop("ParentStateID", lParentStateID)
-                            oParameters.set_Prop("ParentPosStateID", lParentPosStateID)
-                            oParameters.set_Prop("ParentHeadStateID", lParentHeadStateID)
+                            oParameters.Prop("PosStateID") = oClientInfo.oSessionCache.glGetValue("ProductionOrders", "PosStateAction", "PosStateID", 0)
+                            oParameters.Prop("Quantity") = cQuantity
+                            oParameters.Prop("ParentFinalQuantity") = cParentFinalQuantity
+                            oParameters.Prop("ParentStateID") = lParentStateID
+                            oParameters.Prop("ParentPosStateID") = lParentPosStateID
+                            oParameters.Prop("ParentHeadStateID") = lParentHeadStateID
                             SysEvents.gbRaiseAfterEventObject(oClientInfo, "ProductionOrders", "gsSetProductionPosStates", "", oParameters, sError)
                             If sError <> "" Then
                                 gsSetProductionPosStates = sResult & ":" & sError & "$!$" & lProductionOrderID & "$!$" & lOrderPosID
@@ -161,10 +161,10 @@ Partial Public Class Functions
                                                                rsPosList.Fields("ComponentPosTypeID").lValue, 0, wfEnumDataSources.wfDataSourceData)
                     End If
                     If lSubHeadStateID = 0 And _
-                        rsPosList.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfCPTIndividualEncapsulation Then lSubHeadStateID = lStateID
+                        rsPosList.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosText Then lSubHeadStateID = lStateID
                     ' A subordinate-order position first updates the referenced order. It then
                     ' updates the position itself, without walking its children.
-                    If rsPosList.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfCPTSubordinatePO Then
+                    If rsPosList.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosComponent Then
                         If bResolveSubPO Then
                             Dim lSubHeadStateID2 As Integer
                             ' lSubHeadStateID is a position state here, so it is mapped to the
@@ -217,7 +217,7 @@ Partial Public Class Functions
                             gsSetProductionPosStates = sResult & "$!$" & lProductionOrderID & "$!$" & lOrderPosID
                             Exit Function
                         End If
-                    ElseIf rsPosList.Fields("ComponentPosTypeID").lValue <> wfEnumComponentPosTypes.wfCPTIndividualEncapsulation Then
+                    ElseIf rsPosList.Fields("ComponentPosTypeID").lValue <> wfEnumComponentPosTypes.wfComponentPosText Then
                         ' The child quantity is this quantity times ComponentBaseQuantity, for
                         ' example 4 × 0.5 = 2. The same factor applies to the final quantity.
                         sResult = gsSetProductionPosStates(oClientInfo, lPosID, cQuantity * rsPosList.Fields("ComponentBaseQuantity").cValue, _
@@ -249,13 +249,13 @@ Partial Public Class Functions
 
                     Dim oParameters As DynamicObject
                     oParameters = New DynamicObject()
-                    oParameters.set_Prop("OrderPosID", lOrderPosID)
-                    oParameters.set_Prop("PosStateID", oClientInfo.oSessionCache.glGetValue("ProductionOrders", "PosStateAction", "PosStateID", 0))
-                    oParameters.set_Prop("Quantity", cQuantity)
-                    oParameters.set_Prop("ParentFinalQuantity", cParentFinalQuantity)
-                    oParameters.set_Prop("ParentStateID", lParentStateID)
-                    oParameters.set_Prop("ParentPosStateID", lParentPosStateID)
-                    oParameters.set_Prop("ParentHeadStateID", lParentHeadStateID)
+                    oParameters.Prop("OrderPosID") = lOrderPosID
+                    oParameters.Prop("PosStateID") = oClientInfo.oSessionCache.glGetValue("ProductionOrders", "PosStateAction", "PosStateID", 0)
+                    oParameters.Prop("Quantity") = cQuantity
+                    oParameters.Prop("ParentFinalQuantity") = cParentFinalQuantity
+                    oParameters.Prop("ParentStateID") = lParentStateID
+                    oParameters.Prop("ParentPosStateID") = lParentPosStateID
+                    oParameters.Prop("ParentHeadStateID") = lParentHeadStateID
                     SysEvents.gbRaiseAfterEventObject(oClientInfo, "ProductionOrders", "gsSetProductionPosStates", "", oParameters, sError)
                     If sError <> "" Then
                         gsSetProductionPosStates = sResult & ":" & sError & "$!$" & lProductionOrderID & "$!$" & lOrderPosID
@@ -335,7 +335,7 @@ Partial Public Class Functions
                 ' string.
                 If lComponentID <> 0 Then
                     Dim componentPositions As dorrador.Sys.Tools.Collection
-                    componentPositions = Components.Functions.gcolGetPlainComponentMembers(oClientInfo, lComponentID, cQuantity, wfEnumComponentPosTypes.wfCPTUndefined, True, False, bCheckPrintable)
+                    componentPositions = Components.Functions.gcolGetPlainComponentMembers(oClientInfo, lComponentID, cQuantity, 0, True, False, bCheckPrintable)
                     sHTML.bAppend("<TABLE width=100% height=100% cellpadding=0 cellspacing=0 border=0>")
                     For Each itm As DynamicObject In componentPositions
                         sText = itm.sProp("DescriptionText", "")
@@ -352,7 +352,7 @@ Partial Public Class Functions
                             End If
                         End If
                         ' Subordinate-order rows are bold in every cell.
-                        If itm.lProp("ComponentPosTypeID", 0) = wfEnumComponentPosTypes.wfCPTSubordinatePO Then
+                        If itm.lProp("ComponentPosTypeID", 0) = wfEnumComponentPosTypes.wfComponentPosComponent Then
                             sStartTag = "<B>"
                             sEndTag = "</B>"
                         Else
@@ -398,11 +398,11 @@ Partial Public Class Functions
                 ' positions.
                 Dim componentPositions As dorrador.Sys.Tools.Collection
                 componentPositions = gcolGetPlainProductionOrderMembers(oClientInfo, lProductionOrderID, cQuantity, _
-                          wfEnumComponentPosTypes.wfCPTUndefined, True, False, bCheckPrintable)
+                          0, True, False, bCheckPrintable)
 
                 sHTML.bAppend("<TABLE width=100% height=100% cellpadding=0 cellspacing=0 border=0>")
                 For Each itm As DynamicObject In componentPositions
-                    If itm.lProp("ComponentPosTypeID", 0) = wfEnumComponentPosTypes.wfCPTSubordinatePO Then
+                    If itm.lProp("ComponentPosTypeID", 0) = wfEnumComponentPosTypes.wfComponentPosComponent Then
                         sStartTag = "<B>"
                         sEndTag = "</B>"
                     Else

@@ -117,7 +117,7 @@ Partial Public Class Functions
 				' stays 0. The creation event below is still raised, and 0 is returned.
 				If oProductionOrder.gbSave(oClientInfo, False) Then
 
-					lProductionStateID = glGetProductionStateID(oClientInfo, True, wfEnumComponentPosTypes.wfMain, wfEnumProductionStateTypes.wfStart)
+					lProductionStateID = glGetProductionStateID(oClientInfo, True, wfEnumComponentPosTypes.wfComponentPosComponent, wfEnumProductionStateTypes.wfStart)
 					lProductionOrderID = oProductionOrder.lProductionOrderID
 					If Not bSetNoStates Then
 						' A history ID already in the session cache is reused; a new history
@@ -183,7 +183,7 @@ Partial Public Class Functions
 
 				If oProductionOrder.gbSave(oClientInfo, False) Then
 
-					lProductionStateID = glGetProductionStateID(oClientInfo, True, wfEnumComponentPosTypes.wfMain, wfEnumProductionStateTypes.wfStart)
+					lProductionStateID = glGetProductionStateID(oClientInfo, True, wfEnumComponentPosTypes.wfComponentPosComponent, wfEnumProductionStateTypes.wfStart)
 					lProductionOrderID = oProductionOrder.lProductionOrderID
 					If Not bSetNoStates Then
 						lHistoryID = oClientInfo.oSessionCache.glGetValue("ProductionOrders", "Functions", "HistoryID", 0)
@@ -286,7 +286,7 @@ Partial Public Class Functions
 				' below runs over the order's own start states. Example: order start states of
 				' 10 and 5 give 15; with ComponentBaseQuantity 2 the position gets 30.
 				lContinueComponentID = rs.Fields("ProductionOrderID").lValue
-				lContinueAtStateID = glGetProductionStateID(oClientInfo, True, wfEnumComponentPosTypes.wfMain, wfEnumProductionStateTypes.wfStart)
+				lContinueAtStateID = glGetProductionStateID(oClientInfo, True, wfEnumComponentPosTypes.wfComponentPosComponent, wfEnumProductionStateTypes.wfStart)
 				cQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity) as Quantity", "tdProductionOrderStates", "ProductionOrderID=" & lContinueComponentID & " AND StateID=" & lContinueAtStateID, 0D, wfEnumDataSources.wfDataSourceData)
 				' Die gewünschte Mengeneinheit muss so umgerechnet werden, dass die Quantity in der Basismengeneinheit ist
 				cQuantity = cQuantity * rs.Fields("ComponentBaseQuantity").cValue

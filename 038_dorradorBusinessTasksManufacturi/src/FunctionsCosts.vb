@@ -105,11 +105,11 @@ Public Class FunctionsCosts
             wfEnumComponentType = rs("ComponentPosTypeID").lValue
             ' Position types other than these three produce no cost records.
             Select Case wfEnumComponentType
-                Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentProduct
+                Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial
                     If Not gbInsertPlanCostInformationMaterial(oclientinfo, lProductionOrderID, lProductionOrderPosID, lReferenceKeyID, cQuantity, cQuantityParent, False) Then Return False
-                Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentWorkProcess
+                Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosWorkProcess
                     If Not gbInsertPlanCostInformationWorkProcess(oclientinfo, lProductionOrderID, lProductionOrderPosID, lReferenceKeyID, cQuantity, cQuantityParent) Then Return False
-                Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentProductionOrderBaseGroup
+                Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent
                     If bDissolve Then
                         ' The referenced order is costed as a whole with this position's base
                         ' quantity as its order quantity; cQuantityParent is not applied here.
@@ -348,7 +348,7 @@ Public Class FunctionsCosts
             wfEnumComponentType = rs("ComponentPosTypeID").lValue
             lReferenceProductionOrderID = rs("ReferenceProductionOrderID").lValue
             Select Case wfEnumComponentType
-                Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentProduct
+                Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial
                     rsState = DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & " AND StateID=" & lStateID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
                     Do While Not rsState.EOF
                         cQuantity = rsState("Quantity").cValue
@@ -359,9 +359,9 @@ Public Class FunctionsCosts
                         If Not gbInsertStateCostInformationMaterial(oclientinfo, lProductionOrderID, lProductionOrderPosID, lProductionOrderPositionStateID, lReferenceKeyID, cQuantity, cCostValue, False) Then Return False
                         rsState.MoveNext()
                     Loop
-                Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentWorkProcess
+                Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosWorkProcess
                     If Not gbInsertStateCostInformationWorkProcess(oclientinfo, lProductionOrderID, lProductionOrderPosID, lStateID, lTimeStateID) Then Return False
-                Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentProductionOrderBaseGroup
+                Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent
                     If bDissolve Then
                         ' The referenced order's actual costs are rebuilt as a whole, each
                         ' position clearing its own actual records first.

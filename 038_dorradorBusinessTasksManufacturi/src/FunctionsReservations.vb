@@ -45,7 +45,7 @@ Public Class FunctionsReservations
         If lReservationID = 0 Then
             oReservation.oMember.Prop("ShowReferenceID") = lProductionOrderID
             oReservation.oMember.Prop("ShowReferenceEntityID") = lShowReferenceEntityID
-            If Not oReservation.bInsert(oclientinfo) Then Return False
+            If Not oReservation.bInsert(oclientinfo, 1) Then Return False
             lReservationID = oReservation.oMember.lProp("ReservationID", 0)
         End If
 

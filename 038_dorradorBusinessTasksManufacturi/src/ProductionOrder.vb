@@ -190,7 +190,7 @@ Public Class ProductionOrder
                     "ProductionOrder", "Load", _
                     CStr(lProductionOrderID), Me, sErrorDescription) Then
                 ' Fehler setzen
-                oClientInfo.oErrors.bAdd(0, sErrorDescription, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+                oClientInfo.oErrors.bAdd(0, sErrorDescription, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                 ' The veto reason from the event handler is recorded in oErrors, and the load
                 ' returns False.
                 Exit Function
@@ -206,7 +206,7 @@ Public Class ProductionOrder
                        "ProductionOrderID=" & lProductionOrderID, _
                        "", _
                        "", _
-                       PublicEnums.wfEnumDataSources.wfDataSourceData)
+                       Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             ' Wenn nicht gefunden, aussteigen
             If oRs.EOF Then Exit Function
@@ -223,7 +223,7 @@ Public Class ProductionOrder
             "tdProductionOrderPositions", _
             "ProductionOrderID=" & lProductionOrderID _
              & " AND (ParentID IS NULL OR ParentID=0)", "", "PosIndex", _
-            PublicEnums.wfEnumDataSources.wfDataSourceData)
+            Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             ' Positionen einlesen
             Do While Not oRs.EOF
@@ -310,7 +310,7 @@ Public Class ProductionOrder
                                "OrderID=" & Me.lProductionOrderID & " AND OrderPosID=0 AND (Booked IS NULL OR Booked=0)", _
                                "", _
                                "VariantID", _
-                               PublicEnums.wfEnumDataSources.wfDataSourceData)
+                               Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             ' Rows are ordered by VariantID. msGetVariantXml depends on this to group serial rows
             ' per variant in a single pass.
@@ -331,7 +331,7 @@ Public Class ProductionOrder
                                "OrderID=" & Me.lProductionOrderID & " AND OrderPosID=0 AND (Booked IS NULL OR Booked=0)", _
                                "", _
                                "VariantID", _
-                               PublicEnums.wfEnumDataSources.wfDataSourceData)
+                               Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             Do While Not oRs.EOF
                 oPosCharge = New ProductionOrderPosCharge
@@ -653,7 +653,7 @@ Public Class ProductionOrder
                            "ComponentID=" & oMember.lProp("ComponentID", 0), _
                            "", _
                            "", _
-                           PublicEnums.wfEnumDataSources.wfDataSourceData)
+                           Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         ' An unknown component gives an empty string.
         If oRs.EOF Then
@@ -811,7 +811,7 @@ Public Class ProductionOrder
                         (DataMethods.gsGetDBValue(oClientInfo, _
                         "ChargeNumber", "tdDimensionCombinations dc INNER JOIN tdCharges c ON dc.DimensionValueID = c.ChargeID", _
                         "VariantID=" & oPosCharge.oMember.lProp("VariantID", 0), _
-                        "", PublicEnums.wfEnumDataSources.wfDataSourceData)) _
+                        "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) _
                          & _
                         "</VariantDesc>"
 
@@ -902,7 +902,7 @@ Public Class ProductionOrder
         oRs = DataMethods.grsGetDBRecordset(oClientInfo, "*", _
                "tdProducts", _
                "ProductID=" & lScrapProductID, "", "", _
-               PublicEnums.wfEnumDataSources.wfDataSourceData)
+               Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         ' An unknown scrap product gives an empty string.
         If oRs.EOF Then
@@ -916,7 +916,7 @@ Public Class ProductionOrder
                                                         "INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID " & _
                                                         "INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID", _
                                                      "ProductID=" & oRs.Fields("ProductID").lValue & " AND dt.IsCharge=-1", _
-                                                     PublicEnums.wfEnumDataSources.wfDataSourceData)
+                                                     Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 
         '#Hinweis : Die Haupt Variante, von welcher der Artikel produziert wird.
@@ -996,7 +996,7 @@ Public Class ProductionOrder
                 & gsGetDBValue(oClientInfo, _
                 "VariantDesc", "tdProductVariants", _
                 "VariantID=" & lMainVariantID, _
-                "", PublicEnums.wfEnumDataSources.wfDataSourceData) _
+                "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) _
                 & _
                 "</VariantDesc>"
 
@@ -1055,7 +1055,7 @@ Public Class ProductionOrder
             If Not SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ProductionOrder", "Save", _
                                         CStr(bWithPositions), Me, sErrorDescription) Then
                 ' Fehler setzen
-                oClientInfo.oErrors.bAdd(0, sErrorDescription, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+                oClientInfo.oErrors.bAdd(0, sErrorDescription, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                 Return False
             End If
 
@@ -1084,7 +1084,7 @@ Public Class ProductionOrder
                 sUnit = DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", _
                                                    "tdComponents", "ComponentID=" & _
                                                    oMember.lProp("ComponentID", 0), "", _
-                                                   PublicEnums.wfEnumDataSources.wfDataSourceData)
+                                                   Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                 oMember.Prop("BaseUnit") = sUnit
 
@@ -1096,7 +1096,7 @@ Public Class ProductionOrder
                 oMember.Prop("CreationUser") = oClientInfo.oClientProperties.sCurrentUser
 
                 ' Datenbankoperation durchführen und Felder holen
-                bOK = gbBuildInsertExpression(oClientInfo, sXml, sTablePath, sFields, sValues, sError, False, -1)
+                bOK = TableDefFunctions.gbBuildInsertExpression(oClientInfo, sXml, sTablePath, sFields, sValues, sError, False, -1)
 
                 If bOK Then
 
@@ -1122,11 +1122,11 @@ Public Class ProductionOrder
                         End If
                     Else
                         oClientInfo.LogSysEvent("Fehler beim Speichern des Produktionsauftrags:SQL:" & sSql)
-                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftrags:SQL:" & sSql, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftrags:SQL:" & sSql, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
                 Else
                     oClientInfo.LogSysEvent("Fehler beim Speichern des Produktionsauftrags:Fields(" & sFields & "):Values(" & sValues & "):Errors(" & sError & ")")
-                    oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftrags:" & sError, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+                    oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftrags:" & sError, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                 End If
 
 
@@ -1135,7 +1135,7 @@ Public Class ProductionOrder
                 ' snapshot is the baseline for change detection. gbLoad refreshes it, and so does
                 ' a save that runs through to the position step. A save that returns early below
                 ' does not.
-                bOK = gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sXml, sTablePath, sValues, sError, False, -1)
+                bOK = TableDefFunctions.gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sXml, sTablePath, sValues, sError, False, -1)
                 If bOK Then
                     ' No changed fields means no update statement. When positions are not
                     ' requested, this still counts as success.
@@ -1149,7 +1149,7 @@ Public Class ProductionOrder
                             ' Reached when the update affects no row.
                             oClientInfo.LogSysEvent( _
                                            "Fehler beim Speichern des Produktionsauftrags:Values:" & sValues)
-                            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftrags:Values:" & sValues, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+                            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftrags:Values:" & sValues, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                         End If
                     Else
                         If Not bWithPositions Then
@@ -1158,7 +1158,7 @@ Public Class ProductionOrder
                     End If
                 Else
                     oClientInfo.LogSysEvent("Fehler beim Speichern des Produktionsauftrags:Fields(" & sFields & "):Values(" & sValues & "):Errors(" & sError & ")")
-                    oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftrags:" & sError, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+                    oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftrags:" & sError, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                 End If
             End If
 
@@ -1181,14 +1181,14 @@ Public Class ProductionOrder
             If Not SysEvents.gbRaiseAfterEventObject(oClientInfo, "ProductionOrder", "Save", _
                                                      CStr(bWithPositions), Me, sErrorDescription) Then
                 ' Fehler setzen
-                oClientInfo.oErrors.bAdd(0, sErrorDescription, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+                oClientInfo.oErrors.bAdd(0, sErrorDescription, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
                 Return False
             End If
 
 
         Catch myEx As Exception
             oClientInfo.LogSysEvent("Fehler beim Speichern des Produktionsauftrags:" & myEx.Message)
-            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftrags:" & myEx.Message, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
+            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftrags:" & myEx.Message, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
 
     End Function

@@ -35,7 +35,7 @@ Public Class ProductionOrderEvents
 
 ' when deleting a salesorderpos or a complete salesorder, handle deletion of corresponding production orders
 
-        If gbGetUsePPSOrders(oClientInfo) = True Then Exit Sub
+        If PPSOrderFunctions.gbGetUsePPSOrders(oClientInfo) = True Then Exit Sub
 
         Select Case sPublisher
             Case "SalesOrder"
@@ -136,7 +136,7 @@ Public Class ProductionOrderEvents
         Dim lProductionOrderID As Integer
         Dim bAssignIsDate As Boolean = False
 
-        If gbGetUsePPSOrders(oClientInfo) = True Then Exit Sub
+        If PPSOrderFunctions.gbGetUsePPSOrders(oClientInfo) = True Then Exit Sub
 
         Try
             ' A parameter of "0" means there is nothing to do after the save.
@@ -196,7 +196,7 @@ Public Class ProductionOrderEvents
 
 
                                         Dim lComponentID As Integer
-                                        lComponentID = glGetReleaseComponent(oClientInfo, oOrderPos.oMember.lProp("ProductID"), lVariantID)
+                                        lComponentID = Components.Functions.glGetReleaseComponent(oClientInfo, oOrderPos.oMember.lProp("ProductID"), lVariantID)
 
                                         ' Zero or less means the product has no released
                                         ' component.
@@ -217,7 +217,7 @@ Public Class ProductionOrderEvents
                                                                                          False)
                                             '77 update Salesorderpos
                                             glDBUpdate(oClientInfo, "tdSalesOrderPos", "ProductionOrderID=" & lProductionOrderID, "OrderPosID=" & oOrderPos.oMember.lProp("OrderPosID"))
-                                            oOrderPos.oMember.set_Prop("ProductionOrderID", lProductionOrderID) 'else BaseQuantity is set to 1 after recalc
+                                            oOrderPos.oMember.Prop("ProductionOrderID") = lProductionOrderID 'else BaseQuantity is set to 1 after recalc
 
                                             '88 update ProductionOrder
                                             glDBUpdate(oClientInfo, "tdProductionOrders", "SalesOrderPosID=" & oOrderPos.oMember.lProp("OrderPosID"), "ProductionOrderID=" & lProductionOrderID)

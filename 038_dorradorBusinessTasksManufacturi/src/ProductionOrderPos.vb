@@ -38,7 +38,7 @@ Public Class ProductionOrderPos
     ''' </summary>
     Public Function gbNew(ByVal oClientInfo As Sys.Data.ClientInfo, ByVal lPosType As Integer) As Boolean
         mbClear()
-        oMember.set_Prop("ComponentPosTypeID", lPosType)
+        oMember.Prop("ComponentPosTypeID") = lPosType
 
         gbNew = True
         msXMLLoadValues = "<tdProductionOrderPositions></tdProductionOrderPositions>"
@@ -68,7 +68,7 @@ Public Class ProductionOrderPos
             ' holding the element's text.
             For Each oNode In oNodes.childNodes
                 sName = oNode.nodeName
-                oMember.set_Prop(sName, oNode.text)
+                oMember.Prop(sName) = oNode.text
             Next
             If bWithSub Then
                 ' Uses the IDs just read from the XML.
@@ -285,13 +285,13 @@ MyEXITFUNCTION:
 
     Public ReadOnly Property lProductionOrderID() As Integer
         Get
-            Return oMember.get_lProp("ProductionOrderID")
+            Return oMember.lProp("ProductionOrderID")
         End Get
     End Property
 
     Public ReadOnly Property lProductionOrderPosID() As Integer
         Get
-            Return oMember.get_lProp("ProductionOrderPosID")
+            Return oMember.lProp("ProductionOrderPosID")
         End Get
     End Property
 
@@ -364,12 +364,12 @@ MyEXITFUNCTION:
         Dim sValues As String
 
         sSQL = ""
-        oMember.set_Prop("ProductionOrderID", lProductionOrderID)
+        oMember.Prop("ProductionOrderID") = lProductionOrderID
         ' -1 means keep the ParentID already held. Any other value overwrites it.
         If lParentID <> -1 Then
-            oMember.set_Prop("ParentID", lParentID)
+            oMember.Prop("ParentID") = lParentID
         Else
-            lParentID = oMember.get_lProp("ParentID")
+            lParentID = oMember.lProp("ParentID")
         End If
 
         Try
@@ -381,14 +381,14 @@ MyEXITFUNCTION:
             If lProductionOrderPosID = 0 Then
                 ' For type 3 the ReferenceKeyID is a WorkProcessID, and the work center is
                 ' taken from that work process.
-                If oMember.get_lProp("ComponentPosTypeID") = 3 Then
-                    oMember.set_Prop("WorkcenterID", DataMethods.glGetDBValue(oClientInfo, "WorkcenterID", "tdWorkProcesses", "WorkProcessID=" & oMember.get_lProp("ReferenceKeyID")))
+                If oMember.lProp("ComponentPosTypeID") = 3 Then
+                    oMember.Prop("WorkcenterID") = DataMethods.glGetDBValue(oClientInfo, "WorkcenterID", "tdWorkProcesses", "WorkProcessID=" & oMember.lProp("ReferenceKeyID"))
                 End If
                 ' A PosIndex of 0 means none was set. The new index is the number of existing
                 ' rows under the same order and parent plus one, e.g. 3 siblings give 4.
-                If oMember.get_lProp("PosIndex") = 0 Then
-                    oMember.set_Prop("PosIndex", DataMethods.glGetDBCount(oClientInfo, "tdProductionOrderPositions", _
-                         "ProductionOrderID=" & Me.lProductionOrderID & " AND ParentID=" & oMember.get_lProp("ParentID"), "PosIndex") + 1)
+                If oMember.lProp("PosIndex") = 0 Then
+                    oMember.Prop("PosIndex") = DataMethods.glGetDBCount(oClientInfo, "tdProductionOrderPositions", _
+                         "ProductionOrderID=" & Me.lProductionOrderID & " AND ParentID=" & oMember.lProp("ParentID"), "PosIndex") + 1
                 End If
                 If TableDefFunctions.gbBuildInsertExpression(oClientInfo, sXml(False), sTableDefPath, sFields, sValues, sError, False) Then
                     ' The new ID is stored only when the insert affected a row. After a failed
@@ -396,7 +396,7 @@ MyEXITFUNCTION:
                     lNewID = RecordID.glGetNextRecordID(oClientInfo, "tdProductionOrderPositions")
                     sSQL = "INSERT INTO tdProductionOrderPositions(ProductionOrderPosID,ProductionOrderID,ParentID," & sFields & ") VALUES(" & lNewID & "," & lProductionOrderID & "," & lParentID & "," & sValues & ")"
                     If DataMethods2.glDBExecute(oClientInfo, sSQL) > 0 Then
-                        oMember.set_Prop("ProductionOrderPosID", lNewID)
+                        oMember.Prop("ProductionOrderPosID") = lNewID
                         ' Without sub-positions the function returns right after the row is
                         ' written. Times and costs are saved only when bWithPositions is set.
                         If Not bWithPositions Then
@@ -490,12 +490,12 @@ MyEXITFUNCTION:
                     lVariantID = oNodeValue.text
                     oMemberCharge = New ProductionOrderPosCharge
                     oMemberCharge.gbNew(oClientInfo)
-                    oMemberCharge.oMember.set_Prop("VariantID", lVariantID)
+                    oMemberCharge.oMember.Prop("VariantID") = lVariantID
                     oNodeQuantity = oNodeConfig.selectSingleNode("Quantity")
                     If Not oNodeQuantity Is Nothing Then
                         ' Quantity and BaseQuantity both take the same value from the dialog.
-                        oMemberCharge.oMember.set_Prop("Quantity", DataTypeFunctions.gcCCur(oNodeQuantity.text))
-                        oMemberCharge.oMember.set_Prop("BaseQuantity", DataTypeFunctions.gcCCur(oNodeQuantity.text))
+                        oMemberCharge.oMember.Prop("Quantity") = DataTypeFunctions.gcCCur(oNodeQuantity.text)
+                        oMemberCharge.oMember.Prop("BaseQuantity") = DataTypeFunctions.gcCCur(oNodeQuantity.text)
                     End If
                     oMemberCharge.gbSave(oClientInfo, lProductionOrderID, lProductionOrderPosID)
                 Else
@@ -510,8 +510,8 @@ MyEXITFUNCTION:
                         If sIdentGroup <> "" Then
                             oMemberSerial = New ProductionOrderPosSerial
                             oMemberSerial.gbNew(oClientInfo)
-                            oMemberSerial.oMember.set_Prop("VariantID", lVariantID)
-                            oMemberSerial.oMember.set_Prop("IdentGroup", DataTypeFunctions.glCInt(sIdentGroup))
+                            oMemberSerial.oMember.Prop("VariantID") = lVariantID
+                            oMemberSerial.oMember.Prop("IdentGroup") = DataTypeFunctions.glCInt(sIdentGroup)
                             oMemberSerial.gbSave(oClientInfo, lProductionOrderID, lProductionOrderPosID)
                         End If
                     Next
@@ -547,11 +547,11 @@ MyEXITFUNCTION:
         sUniqueSerial = ""
 
         'Varianten Dialog aufrufen
-        If oMember.get_lProp("ComponentPosTypeID") = 1 Or oMember.get_lProp("ComponentPosTypeID") = 2 Then
+        If oMember.lProp("ComponentPosTypeID") = 1 Or oMember.lProp("ComponentPosTypeID") = 2 Then
             'Produkte und ProductionOrders
             bCharge = DataMethods.gbDBExists(oClientInfo, "ProductID", _
                                               "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID", _
-                                              "ProductID=" & oMember.get_lProp("ReferenceKeyID") & " AND dt.IsCharge=-1")
+                                              "ProductID=" & oMember.lProp("ReferenceKeyID") & " AND dt.IsCharge=-1")
 
             rs = DataMethods.grsGetDBRecordset(oClientInfo, "Matchcode,BaseUnit,Warehouse,ProductNumber,StockUnit,IsStock, " & _
                                                             " HasVariants = " & _
@@ -559,16 +559,16 @@ MyEXITFUNCTION:
                                                 " from tdProductDimensions, tdDimensions, tdDimensionTypes " & _
                                                 " Where tdProductDimensions.DimensionID = tdDimensions.DimensionID " & _
                                                 "  AND tdDimensions.DimensionType = tdDimensionTypes.DimensionTypeID " & _
-                                                "  AND ProductID=" & oMember.get_lProp("ReferenceKeyID") & _
+                                                "  AND ProductID=" & oMember.lProp("ReferenceKeyID") & _
                                                 "   AND IsSerialNumber=0), " & _
                                                             "HasSerialNumbers = " & _
                                                 "(Select count(*)" & _
                                                 " from tdProductDimensions, tdDimensions, tdDimensionTypes " & _
                                                 " Where tdProductDimensions.DimensionID = tdDimensions.DimensionID " & _
                                                 "  AND tdDimensions.DimensionType = tdDimensionTypes.DimensionTypeID " & _
-                                                "  AND ProductID=" & oMember.get_lProp("ReferenceKeyID") & _
+                                                "  AND ProductID=" & oMember.lProp("ReferenceKeyID") & _
                                                 "   AND IsSerialNumber=-1)", _
-                                                "tdProducts inner join tdProducttypes on tdProducts.productType = tdProducttypes.productTypeID", "ProductID=" & oMember.get_lProp("ReferenceKeyID"), "", "", _
+                                                "tdProducts inner join tdProducttypes on tdProducts.productType = tdProducttypes.productTypeID", "ProductID=" & oMember.lProp("ReferenceKeyID"), "", "", _
                                             Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             ' Uses the -1/0 truth convention written into the XML below, since CInt(True) is
             ' -1.
@@ -576,12 +576,12 @@ MyEXITFUNCTION:
             bSerial = CInt(BasicFunctions.IIf(rs.Fields("HasSerialNumbers").lValue > 0, CInt(-1), CInt(0)))
 
             sVariantXml = "<Params>"
-            sVariantXml = sVariantXml & "<ProductID>" & oMember.get_lProp("ReferenceKeyID") & "</ProductID>"
-            sVariantXml = sVariantXml & "<ProductNumber>" & XmlFunctions.gsXMLEncode(DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" & oMember.get_lProp("ReferenceKeyID"), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) & "</ProductNumber>"
-            sVariantXml = sVariantXml & "<Matchcode>" & XmlFunctions.gsXMLEncode(oMember.get_sProp("DescriptionText")) & "</Matchcode>"
+            sVariantXml = sVariantXml & "<ProductID>" & oMember.lProp("ReferenceKeyID") & "</ProductID>"
+            sVariantXml = sVariantXml & "<ProductNumber>" & XmlFunctions.gsXMLEncode(DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" & oMember.lProp("ReferenceKeyID"), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) & "</ProductNumber>"
+            sVariantXml = sVariantXml & "<Matchcode>" & XmlFunctions.gsXMLEncode(oMember.sProp("DescriptionText")) & "</Matchcode>"
             sVariantXml = sVariantXml & "<Quantity>" & cQuantity & "</Quantity>"
-            sVariantXml = sVariantXml & "<Unit>" & XmlFunctions.gsXMLEncode(oMember.get_sProp("ComponentPosUnit")) & "</Unit>"
-            sVariantXml = sVariantXml & "<UnitDecimals>" & oMember.get_sProp("ComponentPosDecimals") & "</UnitDecimals>"
+            sVariantXml = sVariantXml & "<Unit>" & XmlFunctions.gsXMLEncode(oMember.sProp("ComponentPosUnit")) & "</Unit>"
+            sVariantXml = sVariantXml & "<UnitDecimals>" & oMember.sProp("ComponentPosDecimals") & "</UnitDecimals>"
 
             sVariantXml = sVariantXml & "<HasVariants>" & CInt(bVariant) & "</HasVariants>"
             sVariantXml = sVariantXml & "<HasSerialNumbers>" & CInt(bSerial) & "</HasSerialNumbers>"
@@ -621,17 +621,17 @@ MyEXITFUNCTION:
                         ' the previous group. -1 means no group is open yet. For example,
                         ' serials (7,A),(7,B),(9,C) give "<IdentGroups>A;B</IdentGroups>$!$7"
                         ' under key 7 and "<IdentGroups>C</IdentGroups>$!$9" under key 9.
-                        If lVariantCount <> oMemberSerial.oMember.get_lProp("VariantID") Then
+                        If lVariantCount <> oMemberSerial.oMember.lProp("VariantID") Then
                             If lVariantCount <> -1 Then
                                 sTmpVariant = sTmpVariant & "</IdentGroups>$!$" & lVariantCount
                                 oUniquePos.Add(sTmpVariant, lVariantCount)
                             End If
-                            lVariantCount = oMemberSerial.oMember.get_lProp("VariantID")
+                            lVariantCount = oMemberSerial.oMember.lProp("VariantID")
                             sTmpVariant = "<IdentGroups>"
                         Else
                             sTmpVariant = sTmpVariant & ";"
                         End If
-                        sTmpVariant = sTmpVariant & oMemberSerial.oMember.get_sProp("IdentGroup")
+                        sTmpVariant = sTmpVariant & oMemberSerial.oMember.sProp("IdentGroup")
                         ' Counts serial rows. If batch rows exist, this is reset below and
                         ' becomes the sum of the batch quantities instead.
                         cQuantityCharges = cQuantityCharges + 1
@@ -650,13 +650,13 @@ MyEXITFUNCTION:
                     For Each oMemberCharge In PosCharges
                         sVariants = sVariants & "<Variant>"
                         lSerialCount = lSerialCount + 1
-                        sVariants = sVariants & "<VariantID>" & oMemberCharge.oMember.get_lProp("VariantID") & "</VariantID>"
-                        sVariants = sVariants & "<VariantDesc>" & XmlFunctions.gsXMLEncode(DataMethods.gsGetDBValue(oClientInfo, "ChargeNumber", "tdDimensionCombinations dc INNER JOIN tdCharges c ON dc.DimensionValueID = c.ChargeID", "VariantID=" & oMemberCharge.oMember.get_lProp("VariantID"), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) & "</VariantDesc>"
+                        sVariants = sVariants & "<VariantID>" & oMemberCharge.oMember.lProp("VariantID") & "</VariantID>"
+                        sVariants = sVariants & "<VariantDesc>" & XmlFunctions.gsXMLEncode(DataMethods.gsGetDBValue(oClientInfo, "ChargeNumber", "tdDimensionCombinations dc INNER JOIN tdCharges c ON dc.DimensionValueID = c.ChargeID", "VariantID=" & oMemberCharge.oMember.lProp("VariantID"), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)) & "</VariantDesc>"
                         Try
                             ' Looks up the serial group stored under this batch's VariantID.
                             ' If the lookup fails, the variant gets an empty IdentGroups
                             ' element.
-                            sUniqueSerial = oUniquePos.Item(oMemberCharge.oMember.get_sProp("VariantID"))
+                            sUniqueSerial = oUniquePos.Item(oMemberCharge.oMember.sProp("VariantID"))
                             ' "$!$" separates the group XML from the variant ID. Element 0 is
                             ' the XML, element 1 the ID.
                             aText = StringFunctions.Split(sUniqueSerial, "$!$")
@@ -664,8 +664,8 @@ MyEXITFUNCTION:
                         Catch ex As Exception
                             sVariants = sVariants & "<IdentGroups></IdentGroups>"
                         End Try
-                        sVariants = sVariants & "<Quantity>" & oMemberCharge.oMember.get_cProp("Quantity") & "</Quantity>"
-                        cQuantityCharges = cQuantityCharges + oMemberCharge.oMember.get_cProp("Quantity")
+                        sVariants = sVariants & "<Quantity>" & oMemberCharge.oMember.cProp("Quantity") & "</Quantity>"
+                        cQuantityCharges = cQuantityCharges + oMemberCharge.oMember.cProp("Quantity")
                         sVariants = sVariants & "</Variant>"
                     Next
                 Else

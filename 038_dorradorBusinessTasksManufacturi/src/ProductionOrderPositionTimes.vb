@@ -31,8 +31,8 @@ Public Class ProductionOrderPositionTime
         gbNew = True
         ' A new time starts with ResourceID and ResourceGroupID at 0 and no OrderPosTimeID, so
         ' gbSave will insert it.
-        oMember.set_Prop("ResourceID", 0)
-        oMember.set_Prop("ResourceGroupID", 0)
+        oMember.Prop("ResourceID") = 0
+        oMember.Prop("ResourceGroupID") = 0
         msXMLLoadValues = "<tdProductionOrderPositionTimes></tdProductionOrderPositionTimes>"
     End Function
 
@@ -72,7 +72,7 @@ Public Class ProductionOrderPositionTime
             ' element and holding its text. Attributes and the root name are ignored.
             For Each n In oRoot.childNodes()
                 Dim sName As String = n.nodeName
-                oMember.set_Prop(sName, n.text)
+                oMember.Prop(sName) = n.text
             Next
             Return True
         End If
@@ -99,14 +99,14 @@ Public Class ProductionOrderPositionTime
 
     Public ReadOnly Property lProductionOrderPosID() As Integer
         Get
-            Return oMember.get_lProp("ProductionOrderPosID", 0)
+            Return oMember.lProp("ProductionOrderPosID", 0)
         End Get
 
     End Property
 
     Public ReadOnly Property lProductionOrderPosTimeID() As Integer
         Get
-            Return oMember.get_lProp("OrderPosTimeID", 0)
+            Return oMember.lProp("OrderPosTimeID", 0)
         End Get
 
     End Property
@@ -118,7 +118,7 @@ Public Class ProductionOrderPositionTime
                                 "", "", wfEnumDataSources.wfDataSourceData)
 
         If Not oRs.EOF Then
-            If gbInit(oMember, oRs) = False Then
+            If DynamicObjectTools.gbInit(oMember, oRs) = False Then
                 Exit Function
             End If
         End If
@@ -139,25 +139,25 @@ Public Class ProductionOrderPositionTime
 
         ' The position ID is set before sXml is built, so the saved XML carries the ID passed
         ' in here, not the one loaded earlier.
-        oMember.set_Prop("ProductionOrderPosID", lProductionOrderPosID)
+        oMember.Prop("ProductionOrderPosID") = lProductionOrderPosID
         ' BaseTimeValue is always expressed in seconds, whatever TimeUnit the entry uses.
-        oMember.set_Prop("BaseTimeUnit", "s")
+        oMember.Prop("BaseTimeUnit") = "s"
 
         ''Berechnen der Basiszeit in Sekunden
         'Als erstes den Multiplikationsfaktor aus der tdTimeUnits ziehen:
         Dim lUnitFactor As Integer = glGetDBValue(oClientInfo, "UnitFactor", "tdTimeUnits", _
-                   "UnitName='" & Replace(oMember.get_sProp("TimeUnit", ""), "'", "''") & "'", 0, wfEnumDataSources.wfDataSourceData)
+                   "UnitName='" & Replace(oMember.sProp("TimeUnit", ""), "'", "''") & "'", 0, wfEnumDataSources.wfDataSourceData)
 
         'Die Zeit mit dem Faktor multiplizieren
         If glGetDBValue(oClientInfo, "IsDivide", "tdTimeUnits", _
-                   "UnitName='" & Replace(oMember.get_sProp("TimeUnit", ""), "'", "''") & "'", 0, wfEnumDataSources.wfDataSourceData) = True Then
+                   "UnitName='" & Replace(oMember.sProp("TimeUnit", ""), "'", "''") & "'", 0, wfEnumDataSources.wfDataSourceData) = True Then
             ' With IsDivide set, the time is divided by the factor. VB "/" gives a Double, so
             ' TimeValue 90 with factor 60 gives 1.5.
-            oMember.set_Prop("BaseTimeValue", oMember.get_lProp("TimeValue", 0) / lUnitFactor)
+            oMember.Prop("BaseTimeValue") = oMember.lProp("TimeValue", 0) / lUnitFactor
         Else
             ' Otherwise the time is multiplied, e.g. TimeValue 2 with factor 60 gives
             ' BaseTimeValue 120.
-            oMember.set_Prop("BaseTimeValue", oMember.get_lProp("TimeValue", 0) * lUnitFactor)
+            oMember.Prop("BaseTimeValue") = oMember.lProp("TimeValue", 0) * lUnitFactor
         End If
 
         ' The two tdTimeUnits lookups above run outside this Try, so their exceptions reach
@@ -174,7 +174,7 @@ Public Class ProductionOrderPositionTime
             ' 0 and is inserted; any other value leads to an update of that row.
             If lProductionOrderPosTimeID = 0 Then
 
-                If gbBuildInsertExpression(oClientInfo, sProductionOrderPositionTimeXML, sTableDefXml, sFields, sValues, sErrors, False, -1) _
+                If TableDefFunctions.gbBuildInsertExpression(oClientInfo, sProductionOrderPositionTimeXML, sTableDefXml, sFields, sValues, sErrors, False, -1) _
                     = True Then
                     lNewProductionOrderPosTimeID = glGetNextRecordID(oClientInfo, "tdProductionOrderPositionTimes")
 
@@ -188,7 +188,7 @@ Public Class ProductionOrderPositionTime
                     If glDBExecute(oClientInfo, sSql) > 0 Then
                         ' The new ID is stored so that a later gbSave on the same object takes
                         ' the update branch instead of inserting a second row.
-                        oMember.set_Prop("OrderPosTimeID", lNewProductionOrderPosTimeID)
+                        oMember.Prop("OrderPosTimeID") = lNewProductionOrderPosTimeID
                         gbSave = True
                     Else
                         ''Fehler:
@@ -210,7 +210,7 @@ Public Class ProductionOrderPositionTime
                 ' The update expression gets both msXMLLoadValues and the current XML. For
                 ' this class the load snapshot is always the empty root element, because
                 ' gbNew, mbClear and gbLoad all set it that way.
-                If gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sProductionOrderPositionTimeXML, sTableDefXml, sValues, sErrors, False, -1) = True Then
+                If TableDefFunctions.gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sProductionOrderPositionTimeXML, sTableDefXml, sValues, sErrors, False, -1) = True Then
 
                     ' The comma is added only when other assignments exist, so
                     ' ProductionOrderPosID is always written, even when the expression has no
@@ -363,9 +363,9 @@ Public Class ProductionOrderPosSerial
             For Each n In oRoot.childNodes()
                 Dim sName As String = n.nodeName
                 If n.text = "" Then
-                    oMember.set_Prop(sName, glCInt(n.text))
+                    oMember.Prop(sName) = glCInt(n.text)
                 Else
-                    oMember.set_Prop(sName, glCInt(n.text))
+                    oMember.Prop(sName) = glCInt(n.text)
                 End If
 
             Next
@@ -389,7 +389,7 @@ Public Class ProductionOrderPosSerial
 
     Public ReadOnly Property lProductionOrderPosID() As Integer
         Get
-            Return oMember.get_lProp("OrderPosID", 0)
+            Return oMember.lProp("OrderPosID", 0)
         End Get
     End Property
 
@@ -403,7 +403,7 @@ Public Class ProductionOrderPosSerial
                                 "", "", wfEnumDataSources.wfDataSourceData)
 
         If Not oRs.EOF Then
-            If gbInit(oMember, oRs) = False Then
+            If DynamicObjectTools.gbInit(oMember, oRs) = False Then
                 Exit Function
             End If
         End If
@@ -425,13 +425,13 @@ Public Class ProductionOrderPosSerial
 
         ' The position is kept under OrderPosID in serial entries, unlike ProductionOrderPosID
         ' in time entries.
-        oMember.set_Prop("OrderPosID", lOrderPosID)
+        oMember.Prop("OrderPosID") = lOrderPosID
         Try
             ' Kontrolle ob SerialNumber bereits vorhanden ist.
             bExists = gbDBExists(oClientInfo, "OrderPosID", "tdProductionOrderPosSerialNumbers", _
                                 "OrderID=" & lOrderID & " AND OrderPosID=" & lOrderPosID & _
-                                " AND VariantID=" & oMember.get_lProp("VariantID", 0) & _
-                                " AND IdentGroup=" & oMember.get_lProp("IdentGroup", 0), _
+                                " AND VariantID=" & oMember.lProp("VariantID", 0) & _
+                                " AND IdentGroup=" & oMember.lProp("IdentGroup", 0), _
                                 wfEnumDataSources.wfDataSourceData)
 
             'Daten sichern
@@ -441,7 +441,7 @@ Public Class ProductionOrderPosSerial
             sProductionOrderPosSerialXML = Me.sXml()
             If Not bExists Then
 
-                If gbBuildInsertExpression(oClientInfo, sProductionOrderPosSerialXML, sTableDefXml, sFields, sValues, sErrors, False, -1) _
+                If TableDefFunctions.gbBuildInsertExpression(oClientInfo, sProductionOrderPosSerialXML, sTableDefXml, sFields, sValues, sErrors, False, -1) _
                     = True Then
 
                     ' No new ID is generated here. The row is identified by OrderID and
@@ -466,7 +466,7 @@ Public Class ProductionOrderPosSerial
                     oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sErrors, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                 End If
             Else
-                If gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sProductionOrderPosSerialXML, sTableDefXml, sValues, sErrors, False, -1) = True Then
+                If TableDefFunctions.gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sProductionOrderPosSerialXML, sTableDefXml, sValues, sErrors, False, -1) = True Then
 
                     If sValues <> "" Then sValues = sValues & ","
 

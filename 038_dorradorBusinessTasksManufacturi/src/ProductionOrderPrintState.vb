@@ -134,7 +134,7 @@ Public Class ProductionOrderPrintState
             ' object updates instead.
             If lProductionOrderPrintStateID = 0 Then
                 'insert
-                If gbBuildInsertExpression(oClientInfo, sXml(), sTableName, sInsertFields, sInsertValues, sError) Then
+                If TableDefFunctions.gbBuildInsertExpression(oClientInfo, sXml(), sTableName, sInsertFields, sInsertValues, sError) Then
                     ' The next ID is taken only after the insert expression was built, so a
                     ' failed build does not use up an ID.
                     lID = RecordID.glGetNextRecordID(oClientInfo, "tdProductionOrderPrintStates")
@@ -154,7 +154,7 @@ Public Class ProductionOrderPrintState
                 End If
             Else
                 'Update
-                If gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sXml(), sTableName, sSetSQL, sError) Then
+                If TableDefFunctions.gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, sXml(), sTableName, sSetSQL, sError) Then
                     If sSetSQL <> "" Then sSetSQL = sSetSQL & ","
                     If glDBUpdate(oClientInfo, "tdProductionOrderPrintStates", sSetSQL, "ProductionOrderPrintStateID=" & lProductionOrderPrintStateID) > 0 Then
                         gbSave = True

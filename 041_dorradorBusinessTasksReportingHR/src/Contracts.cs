@@ -1,4 +1,6 @@
 using System;
+using dorrador.Sys.Data;
+using dorrador.Sys.Tools;
 
 namespace dorrador.BusinessTasks.Reporting.HRM
 {
@@ -15,7 +17,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
 
             public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
             {
-                if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfREP_InfoStringBeforeRptName)
+                if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
                 {
                     // RptGroupValue holds the agency ID of the current group; when it is empty no
                     // heading is produced and an empty string is returned.
@@ -71,7 +73,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                 string sClauseWhere = "";
                 string sSQLOrderBy = "";
 
-                var lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.HalfPageSize);
+                var lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
                 var sPSAID = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtPSAID", "");
 
@@ -224,10 +226,10 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                
                 // Records gemäss Filterkriterien holen
                 rs = Sys.Data.DataMethods.grsGetDBRecordsetDirect( oClientInfo, sSQL);
-                l = rs.Fields[0].lValue;
+                l = rs[0].lValue;
                 if (l > 0)
                 {
-                    lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.HalfPageSize);
+                    lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                     // Rounds up: 45 rows at page size 20 give (44 / 20) + 1 = 3 pages.
                     return (l - 1) / lPageSize + 1;
                 }

@@ -1,4 +1,6 @@
 using System.Text;
+using dorrador.Sys.Data;
+using dorrador.Sys.Tools;
 
 namespace dorrador.BusinessTasks.Reporting.HRM
 {
@@ -16,7 +18,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             // rows returned.
             if (l > 0)
             {
-                var lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.HalfPageSize);
+                var lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // Rounds up: 41 rows at page size 20 give 3 pages.
                 return (l - 1) / lPageSize + 1;
             }
@@ -112,7 +114,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             // rows for one employee arrive together and in date order.
             var sSQLOrderBy = "lr.EmployeeID,AbsenceStartDate";
 
-            var lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.HalfPageSize);
+            var lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             var rs = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sbSELECT.ToString(), tables, sClauseWhere, string.Empty, sSQLOrderBy, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             if (!rs.EOF)
@@ -173,11 +175,11 @@ namespace dorrador.BusinessTasks.Reporting.HRM
 
             switch (nInfoString)
             {
-                case wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfREP_InfoStringBeforeRptName:
+                case wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle:
                     var iPlanningYear = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtCalendarYear").glCInt();
                     var iGroupItemID = Sys.Xml.XmlFunctions.glGetXMLTextValue(sParams, "RptGroupValue");
                     return $"{Sys.Main.Dictionary.gsTranslate(oClientInfo, "Mitarbeiter")}: {Sys.Main.Entities.gsGetEntityDesc(oClientInfo, "Employees", iGroupItemID, 3)}; {Sys.Main.Dictionary.gsTranslate(oClientInfo, "Resturlaubstage Vorjahr")}: {dorrador.BusinessTasks.HRMEmployeeAbsences.EmployeeAbsencesTools.gcGetCarryoverVacationDays(oClientInfo, iGroupItemID, iPlanningYear).gsCStr()}";
-                case wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfREP_InfoStringNoData:
+                case wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoNoData:
                     // An empty year turns into year 0, so no rows are found; the user is asked for
                     // the year instead of being shown the generic message.
                     if (Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtCalendarYear").bIsNullOrEmpty()) return Sys.Main.Dictionary.gsTranslate(oClientInfo, "Bitte geben Sie ein Kalenderjahr an.");

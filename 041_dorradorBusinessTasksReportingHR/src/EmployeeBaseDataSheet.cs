@@ -32,7 +32,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
         /// </summary>
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptGroupHeader)
+            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // RptGroupValue holds the agency ID of the current group. glCInt turns it into an
                 // integer so only a number reaches the lookup clause.
@@ -79,7 +79,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             string sOrder = "";
             // The page size is the client's table setting. glGetRptPageCount uses the same
             // setting, so the page numbers of both agree.
-            var lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeTable);
+            var lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
             short nGroupMode, nSortOrder;
             var sEntryDateFrom = XmlFunctions.gsGetXMLText(sParams, "txtDateFrom");
             var sEntryDateTo = XmlFunctions.gsGetXMLText(sParams, "txtDateTo");
@@ -210,10 +210,10 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                             BasicFunctions.IIf(XmlFunctions.gsGetXMLText(sParams, "txtNameTo").bIsNotNullOrEmpty(), " AND tdAddresses.Name2 <=" + DataTools.gsStr2Sql(XmlFunctions.gsGetXMLText(sParams, "txtNameTo")), "");
             var oRecordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
             // COUNT(*) returns a single row with a single column.
-            lRecCount = oRecordset.Fields[0].lValue;
+            lRecCount = oRecordset[0].lValue;
             if (lRecCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeTable);
+                lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
                 // Integer ceiling division. With 45 rows and a page size of 20: 44 / 20 + 1 = 3
                 // pages. With 40 rows: 39 / 20 + 1 = 2 pages.
                 return (lRecCount - 1) / lPageSize + 1;

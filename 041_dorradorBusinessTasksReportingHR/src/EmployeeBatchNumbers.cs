@@ -27,7 +27,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptGroupHeader)
+            if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // RptGroupValue holds the BatchNumberID of the group, set by grsGetRptBody in
                 // group mode 1.
@@ -71,7 +71,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
         {
             Recordset oRecordset;
             var sOrder = "";
-            var lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeTable);
+            var lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
             short nGroupMode, nSortOrder;
             // The status column is a CASE over EmployeeState. Labels are translated for the client
             // and quoted by gs2Sql. States 3 to 5 show a label only while ExitDate is on or after
@@ -156,7 +156,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
         {
             int lPageSize, lRecCount;
 
-            lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeTable);
+            lPageSize = Settings.glGetPageSize(oClientInfo, MainEnums.wfEnumPageSize.wfPageSizeReporting);
             // glGetDBCount uses the tables and clause of the body query.
             lRecCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo,sParams));
             if (lRecCount > 0)

@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
         {
             // Only the group caption is produced. It looks up the agency's name and number from
             // the PSAID passed in as RptGroupValue, and every other info string is empty.
-            if(nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.RptGroupCaption)
+            if(nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 string sPSAID = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
                 // The PSAID is converted to an integer before it is placed in the WHERE text.
@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             Recordset oRS;
             string sSQL;
             string sOrderBy = "";
-            int nPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.ROW_MaxCount);
+            int nPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             short nGroupby, nOrderby;
             string sDateFrom = XmlFunctions.gsGetXMLText(sParams, "txtDateFrom", "");
             string sDateTo = XmlFunctions.gsGetXMLText(sParams, "txtDateTo", "");
@@ -289,7 +289,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             
             if (lRecCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.ROW_MaxCount);
+                lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // This rounds up to whole pages. For example, 45 remaining rows with a page size
                 // of 20 give (44 / 20) + 1 = 3 pages.
                 return ((lRecCount - 1) / lPageSize) + 1;

@@ -37,7 +37,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
 
 			// Only the selection info string has content. All other info string kinds return an
 			// empty string.
-			if(nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.enSelection)
+			if(nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
 				// The report group value is used as the agency ID. It is converted with glCInt
 				// before it is placed into the lookup condition.
@@ -145,7 +145,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
 			string sEntityPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Employees", "");
 
 
-			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.enReportPageSize);
+			lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 
 			sDateFrom = XmlFunctions.gsGetXMLText(sParams, "txtDateFrom", "");
@@ -321,7 +321,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
 			// integer division. This way an empty result reports 0 pages.
 			if (lRecCount > 0)
             {
-				lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.enReportPageSize);
+				lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				// This is ceiling division without floating point. For example, 25 records with a
 				// page size of 10 give 24 / 10 + 1 = 3 pages, and exactly 20 records give 19 / 10
 				// + 1 = 2 pages.

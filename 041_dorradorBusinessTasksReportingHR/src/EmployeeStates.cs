@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.GROUPINFORMATION)
+            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 string sGroup = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue");
                 // Without a group value no header is shown. The value here is a PSAID, because
@@ -70,7 +70,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             string sSql;
             string sOrder = "";
             string sLinkCondition = "";
-            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.ReportData);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             short lGroup, lOrder;
             string sDateFrom;
             string sDateTo;
@@ -248,7 +248,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
 
             if (lCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.ReportData);
+                lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // This is a ceiling division. Example: 51 contracts at page size 25 give (50 / 25)
                 // + 1 = 3 pages.
                 return ((lCount - 1) / lPageSize) + 1;

@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
         {
             // Only the group header gets an info string. Every other info string kind returns an
             // empty string.
-            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.GROUPINFORMATION)
+            if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 // RptGroupValue carries the value of the RptGroupPlanning column of the current
                 // group. In this report that column is tdEmployees.EmployeeGroup, so it is looked
@@ -66,7 +66,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             Recordset oRs;
             string sSql;
             string sOrder = "";
-            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.ReportData);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             int lGroup;
             int lOrder;
             // The vacation years follow the server clock, not the client's booking date.
@@ -177,7 +177,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             // With no rows the report has 0 pages, and the division is never reached.
             if (lCount > 0)
             {
-                lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.ReportData);
+                lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 // This is a ceiling division. Example: 101 rows at page size 50 give (100 / 50) +
                 // 1 = 3 pages. 100 rows give 2.
                 return ((lCount - 1) / lPageSize) + 1;

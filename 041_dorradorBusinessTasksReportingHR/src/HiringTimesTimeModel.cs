@@ -22,7 +22,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
       public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams,
          PublicEnums.wfEnumRptInfoStrings nInfoString)
       {
-         if (nInfoString == PublicEnums.wfEnumRptInfoStrings.rptInfoString1)
+         if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
          {
             decimal cAmount = 0;
 
@@ -112,7 +112,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
 
          // Seitenanzahl vorher ermitteln
          int lRptPageSize;
-         lRptPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizePage);
+         lRptPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
          // Sortierung erzeugen
          short nSortOrder = System.Convert.ToInt16(XmlFunctions.gsGetXMLText(sParams, "cboGroup"));
@@ -342,7 +342,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
       public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
       {
          int lCount;
-         int lRptPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizePage);
+         int lRptPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
          lCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams));
          // This rounds up to whole pages. For example, 101 rows at a page size of 50 gives 3

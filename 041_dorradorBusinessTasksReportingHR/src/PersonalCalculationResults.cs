@@ -22,7 +22,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
       public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams,
          PublicEnums.wfEnumRptInfoStrings nInfoString)
       {
-         if (nInfoString == PublicEnums.wfEnumRptInfoStrings.rptInfoString1)
+         if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
          {
             string sEmployeeID = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue");
 
@@ -56,7 +56,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
          string sOrderFieldname = "";
 
          // Seitenanzahl ermitteln
-         int lRptPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizePage);
+         int lRptPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 
          // Sortierung erzeugen
@@ -162,7 +162,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
       public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
       {
          int lCount;
-         int lRptPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizePage);
+         int lRptPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
          lCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams));
          // This rounds up to whole pages. For example, 51 rows at a page size of 50 gives 2 pages.

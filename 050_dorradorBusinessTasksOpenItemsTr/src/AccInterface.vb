@@ -1271,7 +1271,7 @@ Public Class AccInterface
                     If Not oTransfer.bPurchaseNoDueDate Then
                         ' Zahlungsziel = Erste Fälligkeit
                         dtDueDate = DataTypeFunctions.DateAdd("d", _
-                            oPurchaseOrder.Payments.oItem(0).oMember.lProp("PaymentTarget"), _
+                            oPurchaseOrder.Payments(0).oMember.lProp("PaymentTarget"), _
                             oPurchaseOrder.oMember.dtProp("BookingDate"))
 
                         oTempBookingPos.sDueDate = dtDueDate.ToString("ddMMyy")
@@ -1342,7 +1342,7 @@ Public Class AccInterface
                         If Not oTransfer.bPurchaseNoDueDate Then
                             ' Zahlungsziel = Erste Fälligkeit
                             dtDueDate = DataTypeFunctions.DateAdd("d", _
-                                oPurchaseOrder.Payments.oItem(0).oMember.lProp("PaymentTarget"), _
+                                oPurchaseOrder.Payments(0).oMember.lProp("PaymentTarget"), _
                                 oPurchaseOrder.oMember.dtProp("BookingDate"))
 
                             oTempBookingPos.sDueDate = dtDueDate.ToString("ddMMyy")
@@ -1425,7 +1425,7 @@ Public Class AccInterface
                         If Not oTransfer.bPurchaseNoDueDate Then
                             ' Zahlungsziel = Erste Fälligkeit
                             dtDueDate = DataTypeFunctions.DateAdd("d", _
-                                oPurchaseOrder.Payments.oItem(0).oMember.lProp("PaymentTarget"), _
+                                oPurchaseOrder.Payments(0).oMember.lProp("PaymentTarget"), _
                                 oPurchaseOrder.oMember.dtProp("BookingDate"))
 
                             oTempBookingPos.sDueDate = dtDueDate.ToString("ddMMyy")
@@ -1512,7 +1512,7 @@ Public Class AccInterface
             oFolder = Sys.FileObjects.FileSystem.GetFolder(sPath)
             ' In the default branch a leftover folder with the same random name is deleted
             ' along with its contents before it is reused.
-            If Not oFolder Is Nothing Then oFolder.Delete(True)
+            If Not oFolder Is Nothing Then oFolder.Delete()
 
             oFolder = Nothing
 
@@ -1608,7 +1608,7 @@ Public Class AccInterface
         Next
 
         ' Once this runs, the output files exist only in the database.
-        oFolder.Delete(True)
+        oFolder.Delete()
 
         Return True
 

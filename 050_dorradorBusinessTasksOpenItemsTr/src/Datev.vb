@@ -72,7 +72,7 @@ Public Class FMSTransfer
         Dim bSuccess As Boolean
         Dim lSessionIndex As Integer
         Dim lBatchID As Integer
-        Dim oAccInterface As AccInterface
+        Dim oAccInterface As TransferAccounting.AccInterface
         Dim oTransfer As clsTransfer
         Dim oProperties As New DynamicObject
         Dim lDate As Integer
@@ -85,7 +85,7 @@ Public Class FMSTransfer
         sItemArray = StringFunctions.Split(sItems, ";")
 
         ' Stops before the transfer file is opened when the split yields no items.
-        If BasicFunctions.UBound(sItemArray) < 0 Then
+        If Sys.Tools.BasicFunctions.UBound(sItemArray) < 0 Then
 
             oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Keine Buchungssitzung angegeben"))
             Exit Function
@@ -118,7 +118,7 @@ Public Class FMSTransfer
         ClientValues.gbSetClientValue(oClientInfo, "DatevTransferBatchID", lBatchID)
 
         ' One failed session does not stop the rest. The result is False if any session failed.
-        For lSessionIndex = 0 To BasicFunctions.UBound(sItemArray)
+        For lSessionIndex = 0 To Sys.Tools.BasicFunctions.UBound(sItemArray)
 
             bSuccess = mbTransferSession(oClientInfo, oTransfer, DataTypeFunctions.glCInt(sItemArray(lSessionIndex)), lBatchID)
 
@@ -469,7 +469,7 @@ Public Class FMSTransfer
                 If Not oTransfer.bKNE Then
 
                     ' Outside KNE the currency becomes "1" for EUR and "2" for any other unit.
-                    oBookingPos.sCurrUnit = BasicFunctions.IIf(oBookingPos.sCurrUnit = "EUR", "1", "2")
+                    oBookingPos.sCurrUnit = Sys.Tools.BasicFunctions.IIf(oBookingPos.sCurrUnit = "EUR", "1", "2")
 
                 End If
 
@@ -606,7 +606,7 @@ Public Class FMSTransfer
 
             If Not oTransfer.bKNE Then
 
-                oBookingPos.sCurrUnit = BasicFunctions.IIf(oBookingPos.sCurrUnit = "EUR", "1", "2")
+                oBookingPos.sCurrUnit = Sys.Tools.BasicFunctions.IIf(oBookingPos.sCurrUnit = "EUR", "1", "2")
 
             End If
 
@@ -732,7 +732,7 @@ Public Class FMSTransfer
 
             sAccountNumber = DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 
-            sAccount = Accounting.Main.Tools.gsTransformAccountNumber(oClientInfo, sAccountNumber, oTransfer.lTransformLength, oTransfer.lTransformMethod, True)
+            sAccount = Tools.gsTransformAccountNumber(oClientInfo, sAccountNumber, oTransfer.lTransformLength, oTransfer.lTransformMethod, True)
 
             ' A failed transformation adds an error and still returns the empty result after the
             ' EU VAT ID is read.
@@ -767,7 +767,7 @@ Public Class FMSTransfer
 
             sAccountNumber = DataMethods.gsGetDBValue(oClientInfo, "SupplierNumber", "tdSuppliers", "SupplierID=" & lAccountID, , PublicEnums.wfEnumDataSources.wfDataSourceData)
 
-            sAccount = Accounting.Main.Tools.gsTransformAccountNumber(oClientInfo, sAccountNumber, oTransfer.lTransformLength, oTransfer.lTransformMethod, False)
+            sAccount = Tools.gsTransformAccountNumber(oClientInfo, sAccountNumber, oTransfer.lTransformLength, oTransfer.lTransformMethod, False)
 
             If sAccount = "" Then
 

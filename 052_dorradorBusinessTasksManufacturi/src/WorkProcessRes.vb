@@ -159,6 +159,12 @@ Public Class WorkProcessRes
         End Get
     End Property
 
+    Public ReadOnly Property lResourceCatalogID() As Integer
+        Get
+            lResourceCatalogID = oMember.lProp("ResourceCatalogID", 0)
+        End Get
+    End Property
+
     Public ReadOnly Property WorkProcessResTimes() As WorkProcessResTimes
         Get
             If moWorkProcessResTimes Is Nothing Then

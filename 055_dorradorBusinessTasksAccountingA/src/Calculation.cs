@@ -253,7 +253,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 				columns.Add(currentInterval);
 			}
 
-			string sWhere = "SchemaID=" + oParams.SchemaID + " AND PosTypeID IN (" + (int)wfEnumLiquidityPosTypes.EnumPosCalculation + "," + (int)wfEnumLiquidityPosTypes.EnumPosDependent + "," + (int)wfEnumLiquidityPosTypes.EnumPosUser + ")";
+			string sWhere = "SchemaID=" + oParams.SchemaID + " AND PosTypeID IN (" + (int)PublicEnums.wfEnumPosType.PeriodenWerte + "," + (int)PublicEnums.wfEnumPosType.DorradorWert + "," + (int)PublicEnums.wfEnumPosType.ManuelleEingabe + ")";
 			string sOrderBy = "PosIndex";
 			string sColumns = "PosID, PosTypeID, MethodID, PosDescription, PaymentCondition, PosValue";
 			string sInfoGrid = "tdLiquiditySchemaPos";
@@ -265,7 +265,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 				BaseLiquidityMethod liquidityMethod = null;
 				switch (PosTypeID)
 				{
-					case (int)wfEnumLiquidityPosTypes.EnumPosDependent:	// Methode
+					case (int)PublicEnums.wfEnumPosType.DorradorWert:	// Methode
 						int MethodID = SchemaPos["MethodID"].lValue;
 						liquidityMethod = BaseLiquidityMethod.goGetLiquidityMethodInstance(oClientInfo, MethodID);
 						if (liquidityMethod == null)
@@ -276,11 +276,11 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 						}
 						oParams.PosValue = SchemaPos["PosValue"].sValue;
 						break;
-					case (int)wfEnumLiquidityPosTypes.EnumPosCalculation: // Kalkulation
+					case (int)PublicEnums.wfEnumPosType.PeriodenWerte: // Kalkulation
 						oParams.MethodID = SchemaPos["MethodID"].lValue;
 						liquidityMethod = new LiquidityPeriodicValues();
 						break;
-					case (int)wfEnumLiquidityPosTypes.EnumPosUser: // User
+					case (int)PublicEnums.wfEnumPosType.ManuelleEingabe: // User
 						liquidityMethod = new LiquidityManualValues();
 						oParams.PosID = SchemaPos["PosID"].lValue;
 						break;
@@ -333,7 +333,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 
 			oParams.mAddLiquidityCalcColumns(oClientInfo, oParams.Intervals);
 
-			string sWhere = "SchemaID=" + oParams.SchemaID + " AND PosTypeID IN (" + (int)wfEnumLiquidityPosTypes.EnumPosCalculation + "," + (int)wfEnumLiquidityPosTypes.EnumPosDependent + "," + (int)wfEnumLiquidityPosTypes.EnumPosUser + ")";
+			string sWhere = "SchemaID=" + oParams.SchemaID + " AND PosTypeID IN (" + (int)PublicEnums.wfEnumPosType.PeriodenWerte + "," + (int)PublicEnums.wfEnumPosType.DorradorWert + "," + (int)PublicEnums.wfEnumPosType.ManuelleEingabe + ")";
 			string sOrderBy = "PosIndex";
 			string sColumns = "PosID, PosTypeID, MethodID, PosDescription, PaymentCondition, PosValue";
 			string sInfoGrid = "tdLiquiditySchemaPos";
@@ -345,7 +345,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 				BaseLiquidityMethod liquidityMethod = null;
 				switch (PosTypeID)
 				{
-					case (int)wfEnumLiquidityPosTypes.EnumPosDependent:	// Methode
+					case (int)PublicEnums.wfEnumPosType.DorradorWert:	// Methode
 						int MethodID = SchemaPos["MethodID"].lValue;
 						liquidityMethod = BaseLiquidityMethod.goGetLiquidityMethodInstance(oClientInfo, MethodID);
 						if (liquidityMethod == null)
@@ -356,11 +356,11 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 						}
 						oParams.PosValue = SchemaPos["PosValue"].sValue;
 						break;
-					case (int)wfEnumLiquidityPosTypes.EnumPosCalculation: // Kalkulation
+					case (int)PublicEnums.wfEnumPosType.PeriodenWerte: // Kalkulation
 						oParams.MethodID = SchemaPos["MethodID"].lValue;
 						liquidityMethod = new LiquidityPeriodicValues();
 						break;
-					case (int)wfEnumLiquidityPosTypes.EnumPosUser: // User
+					case (int)PublicEnums.wfEnumPosType.ManuelleEingabe: // User
 						liquidityMethod = new LiquidityManualValues();
 						oParams.PosID = SchemaPos["PosID"].lValue;
 						break;
@@ -468,7 +468,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 				return false;
 			}
 
-			if (Extensions.bIsNullOrEmpty((oParameters.get_sProp("txtLiquidFunds", ""))))
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty((oParameters.get_sProp("txtLiquidFunds", ""))))
 				LiquidFunds = oParameters.get_cProp("txtLiquidFundsCalc", 0);
 			else
 				LiquidFunds = oParameters.get_cProp("txtLiquidFunds", 0);
@@ -612,7 +612,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 
 			while (!frsFavAccounts.EOF)
 			{
-				favouriteAccountsBalance += Balance.gcGetAccountBalanceInternal(oClientInfo,
+				favouriteAccountsBalance += Main.Balance.gcGetAccountBalanceInternal(oClientInfo,
 					frsFavAccounts[0].lValue, wfEnumAccountTypes.wfLeadingAccount, divisionNr, todaysDate);
 				frsFavAccounts.MoveNext();
 			}
@@ -795,8 +795,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 		{
 			// Wenn die Liquidität der Vergangenheit nicht in der Grafik angezeigt wird, können auch nicht alle Perioden berechnet werden.
 			if (lColumnIndex==0 && ( 
-					lPosTypeID == (int)wfEnumLiquidityPosTypes.EnumPosCalculation ||
-					( lPosTypeID == (int)wfEnumLiquidityPosTypes.EnumPosDependent &&
+					lPosTypeID == (int)PublicEnums.wfEnumPosType.PeriodenWerte ||
+					( lPosTypeID == (int)PublicEnums.wfEnumPosType.DorradorWert &&
 					  ( oLiquidityMethod.GetType().Name == "PurchaseProposals" ||
 					    oLiquidityMethod.GetType().Name == "SalesOpportunities"
 					  )

@@ -94,17 +94,17 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             fsGroup.bAppend("oc.StartDate,oc.EndDate,oc.PositionType,ct.IntervallType,sot.StateOutput");
             // Chooses the first or second discount, the net term, or none; the chosen columns also
             // go into the grouping.
-            switch ((PublicEnums.wfLiquidityPaymentCondition)oParameter.PaymentCondition)
+            switch ((PublicEnums.wfPaymentCondition)oParameter.PaymentCondition)
             {
-                case PublicEnums.wfLiquidityPaymentCondition.wfMaximumPrice:
+                case PublicEnums.wfPaymentCondition.DueDateCashDiscount1:
                     fsSelect.bAppend(",CashDiscountDuration1 AS DiscountDuration,CashDiscountPercent1 AS DiscountPercent");
                     fsGroup.bAppend(",CashDiscountDuration1,CashDiscountPercent1");
                     break;
-                case PublicEnums.wfLiquidityPaymentCondition.wfMinimumPrice:
+                case PublicEnums.wfPaymentCondition.DueDateCashDiscount2:
                     fsSelect.bAppend(",CashDiscountDuration2 AS DiscountDuration,CashDiscountPercent2 AS DiscountPercent");
                     fsGroup.bAppend(",CashDiscountDuration2,CashDiscountPercent2");
                     break;
-                case PublicEnums.wfLiquidityPaymentCondition.wfNetPrice:
+                case PublicEnums.wfPaymentCondition.DueDate:
                     fsSelect.bAppend(",PaymentTarget AS DiscountDuration,0 AS DiscountPercent");
                     fsGroup.bAppend(",PaymentTarget");
                     break;

@@ -1,15 +1,9 @@
 using System.Text;
 using dorrador.Sys.Data;
-using dorrador.Sys.ComponentModel;
-using dorrador.Sys.ComponentModel.Editors;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 
-using dorrador.BusinessTasks.Sales.Offers;
 using dorrador.BusinessTasks.Sales.Orders;
-using dorrador.BusinessTasks.Sales.Deliveries;
-using dorrador.BusinessTasks.Sales.Invoices;
-using dorrador.BusinessTasks.Sales.Plants;
 using dorrador.Sys.Permissions;
 
 namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity

@@ -4,15 +4,8 @@ using System.Collections.Generic;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
-using dorrador.Sys.ComponentModel;
-using dorrador.BusinessTasks.Accounting.Accounting;
-using dorrador.BusinessTasks.Sales.Plants;
-using dorrador.BusinessTasks.Sales.Offers;
 using dorrador.Sys.Permissions;
-using dorrador.BusinessTasks.Sales.Invoices;
 using dorrador.BusinessTasks.Sales.Orders;
-using dorrador.BusinessTasks.Sales.Deliveries;
-using dorrador.BusinessTasks.Sales.CustomerCommissions;
 
 
 

@@ -3,9 +3,6 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 
 using dorrador.Sys.Main;
-using dorrador.BusinessTasks.Accounting.Accounting;
-using dorrador.Sys.ComponentModel;
-using dorrador.Sys.ComponentModel.Editors;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Eval;
 

@@ -142,7 +142,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			var tables = "tdLiquidityCalculations";
 			var where = "CalcID=" + lCalcID;
 
-			var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, fields, tables, where, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, fields, tables, where, nDataSource: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (!frs.EOF)
 			{
@@ -191,7 +191,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			var tables = "tdLiquidityCalculations";
 			var where = "CalcID=" + lCalcID;
 
-			var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, fields, tables, where, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, fields, tables, where, nDataSource: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (!frs.EOF)
 			{
@@ -249,7 +249,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 
 			string sWhere = "ID=" + oParameter.MethodID;
 
-			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, tables, sWhere, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, tables, sWhere, nDataSource: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (!rs.EOF)
 			{
@@ -406,7 +406,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			if (calcNetValues)
 			{
 				decimal value = 0;
-				var rs = DataMethods.grsGetDBRecordset(oClientInfo, field, tables, sWhere, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+				var rs = DataMethods.grsGetDBRecordset(oClientInfo, field, tables, sWhere, nDataSource: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				while (!rs.EOF)
 				{
 					decimal grossTotal = rs[2].cValue;
@@ -488,7 +488,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 	{
 		public override decimal gcGetLiquidityValue(ClientInfo oClientInfo, DateTime dtDateFrom, DateTime dtDateTo, Calculation oParameter)
 		{
-            FastString sTables = new FastString("tdPurchaseOrders ");
+            FastString sTables = new FastString(); sTables.bAppend("tdPurchaseOrders ");
             sTables.bAppend("INNER JOIN tdPurchaseOrderPos ON tdPurchaseOrders.OrderID=tdPurchaseOrderPos.OrderID ");
             sTables.bAppend("INNER JOIN tdPurchaseOrderMainPos ON tdPurchaseOrderPos.MainPosID=tdPurchaseOrderMainPos.MainPositionID ");
             sTables.bAppend("AND tdPurchaseOrderMainPos.InitialOrderID=tdPurchaseOrders.OrderID ");
@@ -500,7 +500,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			var sField = "SUM((tdPurchaseOrderPos.InternalTurnover * (tdPurchaseOrderMainPos.State1-tdPurchaseOrderMainPos.State2)/tdPurchaseOrderPos.BaseQuantity)";
 
             // Every appended condition ends with a space, so the next "AND" joins correctly.
-            var sWhere = new FastString("tdPurchaseOrders.OrderID=tdPurchaseOrderMainPos.InitialOrderID ");
+            var sWhere = new FastString(); sWhere.bAppend("tdPurchaseOrders.OrderID=tdPurchaseOrderMainPos.InitialOrderID ");
             sWhere.bAppend("AND tdPurchaseOrders.Completed=0 ");
             sWhere.bAppend("AND tdPurchaseOrders.OrderCompleted1=0 ");
             sWhere.bAppend("AND tdPurchaseOrders.OrderCompleted=0 ");
@@ -548,7 +548,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			var paymentCondition = oParameter.PaymentCondition;
 			var posValue = oParameter.PosValue;
 
-			var fields = new FastString("(BookingAmountInternal*BookingDirection) AS BookingAmountInternal,StartPeriod,EndPeriod,IntervalType,BookingDate");
+			var fields = new FastString(); fields.bAppend("(BookingAmountInternal*BookingDirection) AS BookingAmountInternal,StartPeriod,EndPeriod,IntervalType,BookingDate");
 			switch (paymentCondition)
 			{
 				case (int)PublicEnums.wfPaymentCondition.DueDateCashDiscount1:
@@ -596,7 +596,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			sWhere += ")";
 
 			decimal value = 0;
-			var rs = DataMethods.grsGetDBRecordset(oClientInfo, fields.sString, sTables, sWhere, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			var rs = DataMethods.grsGetDBRecordset(oClientInfo, fields.sString, sTables, sWhere, nDataSource: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rs.EOF)
 			{
 				var iStartPeriod = rs["StartPeriod"].lValue;
@@ -711,7 +711,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 		}
 	}
 
-	public class PublicEnums
+	public class PublicEnums : dorrador.Sys.Data.PublicEnums
 	{
 		public enum wfEnumPosType
 		{
@@ -804,7 +804,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			sWhere = DataTools.gsClauseAnd(sWhere, "pp.DeliveryDate<" + DataTools.gsDate2Sql(dtDateTo));
 
 			string sCurrUnit = Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod);
-			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, sDataSources: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhere, nDataSource: dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			decimal cValue = 0;
 			while (!rs.EOF)
 			{

@@ -3,12 +3,10 @@
 using System;
 using System.Text;
 using dorrador.Sys.Main;
-using dorrador.Sys.ComponentModel;
 using dorrador.Sys.Data;
 
 using dorrador.Sys.Tools;
 using dorrador.Sys.Permissions;
-using dorrador.Sys.ComponentModel.Editors;
 #endregion
 
 namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
@@ -65,7 +63,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
                 if (String.Equals(sCurrency, rs["CurrUnit"].sValue, StringComparison.CurrentCultureIgnoreCase))
                     dcValue += rs["OrderSum"].cValue;
                 else
-                    dcValue += Currencies.gcCurrConvert(oClientInfo, rs["OrderSum"].cValue, rs.fName("BookingDate").dtValue, rs["CurrUnit"].sValue,
+                    dcValue += Currencies.gcCurrConvert(oClientInfo, rs["OrderSum"].cValue, rs["BookingDate"].dtValue, rs["CurrUnit"].sValue,
                     rs["CurrRate"].dValue, sCurrency, 0, true);
 
                 rs.MoveNext();

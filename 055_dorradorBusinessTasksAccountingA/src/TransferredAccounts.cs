@@ -1,7 +1,6 @@
 using System;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
-using dorrador.BusinessTasks.Accounting.Invoices;
 using dorrador.Sys.Data;
 
 namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
@@ -50,7 +49,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
                 if (String.Equals(sCurrency, rs["CurrUnit"].sValue, StringComparison.CurrentCultureIgnoreCase))
                     dcValue += rs["OrderSum"].cValue;
                 else
-                    dcValue += Currencies.gcCurrConvert(oClientInfo, rs["OrderSum"].cValue, rs.fName("BookingDate").dtValue, rs["CurrUnit"].sValue,
+                    dcValue += Currencies.gcCurrConvert(oClientInfo, rs["OrderSum"].cValue, rs["BookingDate"].dtValue, rs["CurrUnit"].sValue,
                         rs["CurrRate"].dValue, sCurrency, 0, true);
 
                 rs.MoveNext();

@@ -185,6 +185,19 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         public DynamicObject oMember { get { if (moMember == null) moMember = new DynamicObject(); return moMember; } }
 
         /// <summary>
+        /// Übernimmt die Bedingungen der Zahlungskondition (tdPaymentConditions); false, wenn es sie nicht gibt.
+        /// </summary>
+        public bool gbSetPaymentCondition(ClientInfo oClientInfo, int lPaymentCondition)
+        {
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*", "tdPaymentConditions", "ConditionID=@ConditionID", new QueryParams("ConditionID", lPaymentCondition));
+            if (rs.EOF) return false;
+            oMember.set_Prop("PaymentCondition", lPaymentCondition);
+            foreach (string sField in new[] { "CollectionType", "CashDiscountPercent1", "CashDiscountPercent2", "CashDiscountDuration1", "CashDiscountDuration2", "PaymentTarget", "ConditionDesc" })
+                if (DataTools.gbExistDBField(oClientInfo, "tdPaymentConditions", sField)) oMember.set_Prop(sField, rs[sField].Value);
+            return true;
+        }
+
+        /// <summary>
         /// Ist die Inkassoart der Zahlungskondition eine Kreditkarte?
         /// </summary>
         public bool bCreditCard(ClientInfo oClientInfo)
@@ -201,6 +214,8 @@ namespace dorrador.BusinessTasks.Purchase.Orders
     {
         public bool bAdd(object oItem) { Add(oItem); return true; }
         public int lCount() { return Count(); }
+        public PurchaseOrderPos get_oItem(int lIndex) { return (PurchaseOrderPos)this[lIndex]; }
+        public bool bClear() { while (Count() > 0) Remove(0); return true; }
     }
 
     public class PurchaseOrderPayments : PurchaseOrderItems
@@ -260,6 +275,27 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         /// <summary>
         /// Rechnet Positionssummen, Steuersummen je Steuerschlüssel und die Vorgangssummen neu; gelöschte Positionen (PosDeleted) zählen nicht.
         /// </summary>
+        /// <summary>
+        /// Übernimmt die Merkmale des Projekts (tdAttributeValues, Entität 6100), die auch für Vorgänge (3000) gelten, als Attribute_-Eigenschaften.
+        /// </summary>
+        public static bool gbSetProjectAttributes(ClientInfo oClientInfo, PurchaseOrder oOrder)
+        {
+            QueryParams oParams = new QueryParams("RecordID", oOrder.oMember.get_lProp("ProjectID", 0));
+            oParams.AddParam("EntityID", 6100);
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*", "tdAttributeValues", "EntityID=@EntityID AND RecordID=@RecordID", oParams);
+            if (rs.EOF) return true;
+            foreach (Field oField in rs.Fields)
+            {
+                string sName = oField.Name.ToLower();
+                if (!sName.StartsWith("attr_")) continue;
+                sName = sName.Substring(5);
+                QueryParams oAttr = new QueryParams("AttributeName", sName);
+                if (DataMethods.glGetDBCountPQ(oClientInfo, "tdAttributeTargets", "AttributeName=@AttributeName AND AttributeEntity IN (3000,6100)", oAttr, "DISTINCT AttributeEntity") == 2)
+                    oOrder.oMember.set_Prop("Attribute_" + sName, oField.Value);
+            }
+            return true;
+        }
+
         public static bool gbRecalcOrder(ClientInfo oClientInfo, PurchaseOrder oOrder)
         {
             Dictionary<int, PurchaseOrderTax> dicTax = new Dictionary<int, PurchaseOrderTax>();
@@ -339,6 +375,16 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         /// Neuer Vorgang der Vorgangsart; sReferenceOrderID gibt den Vorgang an, aus dem er entsteht (Lieferant und Positionen werden übernommen,
         /// jede Position mit ReferencePosID = ihrer Quellposition).
         /// </summary>
+        /// <summary>
+        /// Neuer Vorgang wie oben, für den Lieferanten lSupplierID (0: keiner); ein Quellvorgang wird immer ganz übernommen.
+        /// </summary>
+        public static PurchaseOrder goCreatePurchaseOrder(ClientInfo oClientInfo, int lOrderType, string sReferenceOrderID, int lSupplierID, bool bFullCopy)
+        {
+            PurchaseOrder oOrder = goCreatePurchaseOrder(oClientInfo, lOrderType, sReferenceOrderID);
+            if (oOrder != null && lSupplierID != 0 && !PurchaseOrderMethods.gbSetSupplier(oClientInfo, oOrder, lSupplierID)) return null;
+            return oOrder;
+        }
+
         public static PurchaseOrder goCreatePurchaseOrder(ClientInfo oClientInfo, int lOrderType, string sReferenceOrderID)
         {
             PurchaseOrder oOrder = new PurchaseOrder();

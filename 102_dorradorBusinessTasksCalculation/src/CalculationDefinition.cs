@@ -3,6 +3,7 @@ using System.Collections.Generic;
 
 using dorrador.Sys.Data;
 using Tools = dorrador.Sys.Tools;
+using dorrador.Sys.Tools;
 
 namespace dorrador.BusinessTasks.Calculation
 {
@@ -106,7 +107,7 @@ namespace dorrador.BusinessTasks.Calculation
                             // added before that point stay in oPositions.
                             if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Calculation", "LoadDefinition", oPos.oMembers.get_sProp("PosType"), oPos, ref sErrorMessage))
                             {
-                                oClientInfo.oErrors.bAdd(0, (object)sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
+                                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
                                 return false;
                             }
 
@@ -142,7 +143,7 @@ namespace dorrador.BusinessTasks.Calculation
                 // before calculate
                 if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Calculation", "CalculateDirect", Tools.DataTypeFunctions.gsCStr(cQuantity), this, ref sErrorMessage))
                 {
-                    oClientInfo.oErrors.bAdd(0, (object)sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
+                    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
                     return false;
                 }
 
@@ -152,7 +153,7 @@ namespace dorrador.BusinessTasks.Calculation
 
                 if (!dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "Calculation", "CalculateDirect", Tools.DataTypeFunctions.gsCStr(cQuantity), this, ref sErrorMessage))
                 {
-                    oClientInfo.oErrors.bAdd(0, (object)sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
+                    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
                     return false;
                 }
 
@@ -172,7 +173,7 @@ namespace dorrador.BusinessTasks.Calculation
 
                     if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Calculation", "CalculateInDirect", Tools.DataTypeFunctions.gsCStr(cQuantity), this, ref sErrorMessage))
                     {
-                        oClientInfo.oErrors.bAdd(0, (object)sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
+                        oClientInfo.oErrors.bAdd(0, sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
                         return false;
                     }
 
@@ -180,7 +181,7 @@ namespace dorrador.BusinessTasks.Calculation
 
                     if (!dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "Calculation", "CalculateInDirect", Tools.DataTypeFunctions.gsCStr(cQuantity), this, ref sErrorMessage))
                     {
-                        oClientInfo.oErrors.bAdd(0, (object)sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
+                        oClientInfo.oErrors.bAdd(0, sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
                         return false;
                     }
 

@@ -208,7 +208,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                             // With positions, bRet is set only in the loop below. That means a
                             // failed header insert can still return true if every position saves.
                             if (!bWithPositions) bRet = true;
-                            ChangeLogMethods.gbWriteChangeLogNew(oClientInfo, "Components", lID.ToString());
+                            ChangeLogMethods.gbWriteChangeLogNew(oClientInfo, "Components", lID.ToString(), "", "", "");
                         }
                         else
                         {

@@ -89,7 +89,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components {
         /// </summary>
         public bool gbLoadSub(ClientInfo oClientInfo, int lComponentID, int lParentID) {
             try {
-                Recordset orsComponentPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponentPos", "ParentID=" + lParentID.ToString() + " AND ComponentID=" + lComponentID.ToString(), "", "PosIndex", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                Recordset orsComponentPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponentPos", "ParentID=" + lParentID.ToString() + " AND ComponentID=" + lComponentID.ToString(), "", "PosIndex", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 while (!orsComponentPos.EOF) {
                     // A fixed reference of type 1 pulls in the referenced bill, looked up by
                     // product and version, as a Component. A failed lookup yields ID 0.
@@ -289,17 +289,17 @@ namespace dorrador.BusinessTasks.Manufacturing.Components {
                                 liRefComponentID = DataMethods.glGetDBValue(oClientInfo, "ComponentID", "tdComponents", "ProductID=" + oMember.get_lProp("ReferenceKeyID").ToString() + " AND VariantID=" + oMember.get_lProp("ReferenceKeyVariantID").ToString() + " AND VersionID=" + oMember.get_lProp("ReferenceKeyVersionID").ToString());
                                 Functions.bCopyComponent2ComponentPos(oClientInfo, liRefComponentID, this.lComponentID, lComponentPosID);
                             }
-                            ChangeLogMethods.gbWriteChangeLogNew(oClientInfo, "ComponentPositions", llComponentPosID.ToString());
+                            ChangeLogMethods.gbWriteChangeLogNew(oClientInfo, "ComponentPositions", llComponentPosID.ToString(), "", "", "");
                         }
                         else {
                             oClientInfo.LogSysEvent("Fehler beim Speichern der Stücklistenposition:" + lsSQL);
-                            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Stücklistenposition:" + lsSQL, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
+                            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Stücklistenposition:" + lsSQL, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                             lbRetVal = false;
                         }
                     }
                     else {
                         oClientInfo.LogSysEvent("Fehler beim Speichern der Stücklistenposition:Fields(" + lsTableDefFields + "):Values(" + lsTableDefValues + "):Errors(" + lsTableDefErrors + ")");
-                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Stücklistenposition:" + lsTableDefErrors, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
+                        oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Stücklistenposition:" + lsTableDefErrors, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                         lbRetVal = false;
                     }
                 }
@@ -317,7 +317,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components {
                     if (TableDefFunctions.gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, lsNewXmlComponentPos, lsTableDefXml, ref lsTableDefValues, ref lsTableDefErrors, false, -1)) {
                         // The update list may be empty when nothing changed. ComponentID and
                         // ParentID are always appended so the UPDATE still has columns.
-                        if (Extensions.bIsNotNullOrEmpty(lsTableDefValues)) {
+                        if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(lsTableDefValues)) {
                             lsTableDefValues += ",";
                         }
                         lsTableDefValues = lsTableDefValues + "ComponentID=" + lComponentID.ToString() + ",ParentID=" + lParentID.ToString();
@@ -328,7 +328,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components {
                                 TableDef loTableDef = new TableDef();
                                 //hole TemplateDef (Log-Tabellen Template)
                                 if (!loTableDef.bInit(oClientInfo, lsTableDefXml)) {
-                                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Speichern des Log (Templateermittlung)!"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
+                                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Speichern des Log (Templateermittlung)!"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                     return false;
                                 }
                                 //lesbare Changes ermitteln
@@ -337,11 +337,11 @@ namespace dorrador.BusinessTasks.Manufacturing.Components {
                                 string lsOldLogValues = string.Empty;
 
                                 if (!DataTools.gbGetChangeValues(this.msXMLLoadValues, lsNewXmlComponentPos, loTableDef.goGetTableDefXml(), ref lsChanges, ref lsOldLogValues, ref lsNewLogValues, false, -1)) {
-                                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Speichern des Log (Datenermittlung)!"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
+                                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Speichern des Log (Datenermittlung)!"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                     return false;
                                 }
                                 if (!ChangeLogMethods.gbWriteChangeLogChange(oClientInfo, "ComponentPositions", lComponentPosID.ToString(), "", lsChanges, lsNewLogValues, lsOldLogValues)) {
-                                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Eintrag in die Historie fehlgeschlagen"), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
+                                    oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Eintrag in die Historie fehlgeschlagen"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                     return false;
                                 }
                             }
@@ -353,7 +353,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components {
                         }
                         else {
                             oClientInfo.LogSysEvent("Fehler beim Speichern der Stücklistenposition:Update(" + lsTableDefValues + "):Errors(" + lsTableDefErrors + ")");
-                            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Stücklistenposition:" + lsTableDefErrors, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
+                            oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Stücklistenposition:" + lsTableDefErrors, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                             lbRetVal = false;
                         }
 
@@ -383,7 +383,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components {
             }
             catch (Exception e) {
                 oClientInfo.LogSysEvent("Fehler beim Speichern der Stücklistenposition:" + e.Message);
-                oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Stücklistenposition:" + e.Message, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
+                oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Stücklistenposition:" + e.Message, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 lbRetVal = false;
             }
             //Stand setzen (notwendig, weil im SaveFehlerfall dieser Zeiger noch auf dem alten stand ist)

@@ -37,13 +37,13 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
 
             Recordset oProduct = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", string.Concat("ProductID=", lProductID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (oProduct.EOF) return 0;
-            string sDescriptionText = oProduct.Fields["Name1"].sValue;
+            string sDescriptionText = oProduct.get_Fields("Name1").sValue;
             // Name1 is used as the description only when it is filled and the general property
             // CreateComponentFirst_DescriptionText is set to something other than "0". A missing
             // property counts as "0", so by default the Matchcode is used.
             if (string.IsNullOrEmpty(sDescriptionText) || DataMethods.gsGetDBValueCache(oClientInfo, "PropertyValue", "tdPPSGeneralProperties", "PropertyName='CreateComponentFirst_DescriptionText'", "0") == "0")
             {
-                sDescriptionText = oProduct.Fields["Matchcode"].sValue;
+                sDescriptionText = oProduct.get_Fields("Matchcode").sValue;
             }
 
             sSql = "INSERT tdComponents(ComponentID,ProductID,VariantID,VersionID,ComponentNumber,DescriptionText,Status,BaseUnit,ComponentUnit,CreationUser,CreationDate) " +
@@ -55,14 +55,14 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             sSql = StringFunctions.Replace(sSql, "$2$", lProductID, true);
             sSql = StringFunctions.Replace(sSql, "$3$", lVariantID, true);
             sSql = StringFunctions.Replace(sSql, "$4$", lNewComponentNumber, true);
-            sSql = StringFunctions.Replace(sSql, "$5$", DataTools.gsStr2Sql(oProduct.Fields["ProductNumber"].sValue), true);
+            sSql = StringFunctions.Replace(sSql, "$5$", DataTools.gsStr2Sql(oProduct.get_Fields("ProductNumber").sValue), true);
             sSql = StringFunctions.Replace(sSql, "$6$", DataTools.gsStr2Sql(sDescriptionText), true);
             // A new bill always starts in status 0.
             sSql = StringFunctions.Replace(sSql, "$7$", "0", true); //Status;
             // BaseUnit and ComponentUnit both take the product's base unit, so a new bill starts
             // with a conversion factor of one between the two.
-            sSql = StringFunctions.Replace(sSql, "$8$", DataTools.gsStr2Sql(oProduct.Fields["BaseUnit"].sValue), true);
-            sSql = StringFunctions.Replace(sSql, "$9$", DataTools.gsStr2Sql(oProduct.Fields["BaseUnit"].sValue), true);
+            sSql = StringFunctions.Replace(sSql, "$8$", DataTools.gsStr2Sql(oProduct.get_Fields("BaseUnit").sValue), true);
+            sSql = StringFunctions.Replace(sSql, "$9$", DataTools.gsStr2Sql(oProduct.get_Fields("BaseUnit").sValue), true);
             sSql = StringFunctions.Replace(sSql, "$10$", DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), true);
             sSql = StringFunctions.Replace(sSql, "$11$", DataTools.gsDateTime2Sql(DateTime.Now), true);
 
@@ -192,29 +192,29 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 // The flags are checked in sequence and a later flag overwrites an earlier one. If
                 // several are set, the priority is IsCalculated, then IsTimePerUnit, then
                 // IsFixedPerProcess, then IsFixedAll. If none is set, the time stays zero.
-                if (oTypes.Fields["IsFixedAll"].bValue)
-                    cCosts = (decimal)1.0 * oTypes.Fields["BaseTimeValue"].cValue;
+                if (oTypes.get_Fields("IsFixedAll").bValue)
+                    cCosts = (decimal)1.0 * oTypes.get_Fields("BaseTimeValue").cValue;
 
                 // Fixed per process scales with the number of process runs. For example, calc
                 // quantity 10 × parent quantity 2 × base time 5 gives 100.
-                if (oTypes.Fields["IsFixedPerProcess"].bValue)
-                    cCosts = cCalcQuantity * cParentQuantity * oTypes.Fields["BaseTimeValue"].cValue;
+                if (oTypes.get_Fields("IsFixedPerProcess").bValue)
+                    cCosts = cCalcQuantity * cParentQuantity * oTypes.get_Fields("BaseTimeValue").cValue;
 
                 // Time per unit scales with the position quantity instead. For example, 10 × 3 × 5
                 // gives 150.
-                if (oTypes.Fields["IsTimePerUnit"].bValue)
-                    cCosts = cCalcQuantity * cQuantity * oTypes.Fields["BaseTimeValue"].cValue;
+                if (oTypes.get_Fields("IsTimePerUnit").bValue)
+                    cCosts = cCalcQuantity * cQuantity * oTypes.get_Fields("BaseTimeValue").cValue;
 
                 // The formula gets the process quantity and the position quantity, both already
                 // multiplied by cCalcQuantity. Its result is then converted from BaseTimeUnit to
                 // the base time.
-                if (oTypes.Fields["IsCalculated"].bValue)
-                    cCosts = gcBaseTimeValue(oClientInfo, gcCalculateFormula(oClientInfo, oTypes.Fields["TimeCalculation"].sValue, cCalcQuantity * cParentQuantity, cCalcQuantity * cQuantity),
-                                                            oTypes.Fields["BaseTimeUnit"].sValue);
+                if (oTypes.get_Fields("IsCalculated").bValue)
+                    cCosts = gcBaseTimeValue(oClientInfo, gcCalculateFormula(oClientInfo, oTypes.get_Fields("TimeCalculation").sValue, cCalcQuantity * cParentQuantity, cCalcQuantity * cQuantity),
+                                                            oTypes.get_Fields("BaseTimeUnit").sValue);
             }
 
-            if (!oTypes.EOF && oTypes.Fields["WageTimeUnit"].sValue.bIsNotNullOrEmpty())
-                return cCosts * gcBaseCostValue(oClientInfo, oTypes.Fields["WagePerTime"].cValue, oTypes.Fields["WageTimeUnit"].sValue);
+            if (!oTypes.EOF && oTypes.get_Fields("WageTimeUnit").sValue.bIsNotNullOrEmpty())
+                return cCosts * gcBaseCostValue(oClientInfo, oTypes.get_Fields("WagePerTime").cValue, oTypes.get_Fields("WageTimeUnit").sValue);
             else
                 return decimal.Zero;
         }
@@ -236,12 +236,12 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 // A factor of 1 short-circuits. Otherwise IsDivide decides the direction. For
                 // example, a value of 120 with factor 60 becomes 2 when IsDivide is set, and 7200
                 // when it is not.
-                if (oUnit.Fields["UnitFactor"].lValue == 1)
+                if (oUnit.get_Fields("UnitFactor").lValue == 1)
                     return cTimeValue;
-                else if (oUnit.Fields["IsDivide"].bValue)
-                    return cTimeValue / (decimal)oUnit.Fields["UnitFactor"].lValue;
+                else if (oUnit.get_Fields("IsDivide").bValue)
+                    return cTimeValue / (decimal)oUnit.get_Fields("UnitFactor").lValue;
                 else
-                    return cTimeValue * (decimal)oUnit.Fields["UnitFactor"].lValue;
+                    return cTimeValue * (decimal)oUnit.get_Fields("UnitFactor").lValue;
             }
             else
             {
@@ -265,12 +265,12 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             Recordset oUnit = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdTimeUnits", "UnitName=" + sTimeUnit.gs2Sql());
             if (!oUnit.EOF)
             {
-                if (oUnit.Fields["UnitFactor"].lValue == 1)
+                if (oUnit.get_Fields("UnitFactor").lValue == 1)
                     return cCostValue;
-                else if (oUnit.Fields["IsDivide"].bValue)
-                    return cCostValue * (decimal)oUnit.Fields["UnitFactor"].lValue;
+                else if (oUnit.get_Fields("IsDivide").bValue)
+                    return cCostValue * (decimal)oUnit.get_Fields("UnitFactor").lValue;
                 else
-                    return cCostValue / (decimal)oUnit.Fields["UnitFactor"].lValue;
+                    return cCostValue / (decimal)oUnit.get_Fields("UnitFactor").lValue;
 
             }
             else
@@ -494,7 +494,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                         {
                             DataMethods2.glDBUpdate(oClientInfo, "tdComponentPos",
                                                         "ParentID=" + lParentID.ToString(),
-                                                        "ComponentPosID=" + oPos.Fields["ComponentPosID"].lValue.ToString());
+                                                        "ComponentPosID=" + oPos.get_Fields("ComponentPosID").lValue.ToString());
                             oPos.MoveNext();
                         }
                         oPos.Close();
@@ -506,7 +506,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                         // The position is reloaded after the children have moved. For a
                         // work-process position (type 3), the referenced work process is deleted
                         // only when no production order position still uses it.
-                        if (oPos.Fields["ComponentPosTypeID"].lValue == 3)
+                        if (oPos.get_Fields("ComponentPosTypeID").lValue == 3)
                         {
                             //Nachschlagen ob anderweitig verwendet
                             if (!DataMethods.gbDBExists(oClientInfo, "*", "tdPPSOrderPositions",
@@ -514,7 +514,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                             {
                                 //Arbeitsplan löschen
                                 DataMethods2.glDBDelete(oClientInfo, "tdWorkprocesses",
-                                            "WorkprocessID=" + oPos.Fields["ReferenceKeyID"].lValue.ToString());
+                                            "WorkprocessID=" + oPos.get_Fields("ReferenceKeyID").lValue.ToString());
                             }
                         }
                         oPos.Close();
@@ -541,7 +541,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                         {
                             DataMethods2.glDBUpdate(oClientInfo, "tdComponentPos",
                                                         "PosIndex=" + lPosIndex.ToString(),
-                                                        "ComponentPosID=" + oPos.Fields["ComponentPosID"].lValue.ToString());
+                                                        "ComponentPosID=" + oPos.get_Fields("ComponentPosID").lValue.ToString());
                             lPosIndex = lPosIndex + 1;
                             oPos.MoveNext();
                         }
@@ -582,20 +582,20 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 // The parent of the first row read is remembered. On the outermost call this is
                 // the parent of the position being deleted, and it selects the level to renumber
                 // afterwards.
-                if (!oPos.EOF) lMyParentID = oPos.Fields["ParentID"].lValue;
+                if (!oPos.EOF) lMyParentID = oPos.get_Fields("ParentID").lValue;
                 while (!oPos.EOF)
                 {
-                    bDeleteComponentPos(oClientInfo, lComponentID, lComponentPosID, oPos.Fields["ComponentPosID"].lValue);
+                    bDeleteComponentPos(oClientInfo, lComponentID, lComponentPosID, oPos.get_Fields("ComponentPosID").lValue);
 
                     //Update ChangeLog
-                    ChangeLogMethods.gbWriteChangeLogDelete(oClientInfo, "ComponentPositions", oPos.Fields["ComponentPosID"].sValue, "");
+                    ChangeLogMethods.gbWriteChangeLogDelete(oClientInfo, "ComponentPositions", oPos.get_Fields("ComponentPosID").sValue, "");
 
                     DataMethods2.glDBDelete(oClientInfo, "tdComponentPos",
-                                                "ComponentPosID=" + oPos.Fields["ComponentPosID"].lValue.ToString());
+                                                "ComponentPosID=" + oPos.get_Fields("ComponentPosID").lValue.ToString());
                     // Type and reference are read from the recordset after the row is deleted. The
                     // work process is kept while any production order position still references
                     // it.
-                    if (oPos.Fields["ComponentPosTypeID"].lValue == 3)
+                    if (oPos.get_Fields("ComponentPosTypeID").lValue == 3)
                     {
                         //Nachschlagen ob anderweitig verwendet
                         if (!DataMethods.gbDBExists(oClientInfo, "*", "tdPPSOrderPositions",
@@ -603,7 +603,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                         {
                             //Arbeitsplan löschen
                             DataMethods2.glDBDelete(oClientInfo, "tdWorkprocesses",
-                                        "WorkprocessID=" + oPos.Fields["ReferenceKeyID"].lValue.ToString());
+                                        "WorkprocessID=" + oPos.get_Fields("ReferenceKeyID").lValue.ToString());
                         }
                     }
                     oPos.MoveNext();
@@ -621,7 +621,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                     {
                         DataMethods2.glDBUpdate(oClientInfo, "tdComponentPos",
                                                     "PosIndex=" + lPosIndex.ToString(),
-                                                    "ComponentPosID=" + oPos.Fields["ComponentPosID"].lValue.ToString());
+                                                    "ComponentPosID=" + oPos.get_Fields("ComponentPosID").lValue.ToString());
                         lPosIndex = lPosIndex + 1;
                         oPos.MoveNext();
                     }
@@ -793,7 +793,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
 
                     while (!oPos.EOF)
                     {
-                        if (!bCheckRecursion(oClientInfo, lComponentID, oPos.Fields["ReferenceKeyID"].lValue))
+                        if (!bCheckRecursion(oClientInfo, lComponentID, oPos.get_Fields("ReferenceKeyID").lValue))
                         {
                             bRes = false;
                             break;
@@ -853,7 +853,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 DynamicObject oComponentCopiedArgs = new DynamicObject();
                 oComponentCopiedArgs.set_Prop("NewComponentID", lDestComponentID);
                 oComponentCopiedArgs.set_Prop("NewComponentPosID", oComponentPos.lComponentPosID);
-                oComponentCopiedArgs.set_Prop("SrcComponentID", oPos.Fields["ComponentID"].lValue);
+                oComponentCopiedArgs.set_Prop("SrcComponentID", oPos.get_Fields("ComponentID").lValue);
                 oComponentCopiedArgs.set_Prop("SrcComponentPosID", lSrcComponentPosID);
                 string loSrc = "";
                 SysEvents.gbRaiseAfterEventObject(oClientInfo, "CopyComponentPos", "PosSaved", "", oComponentCopiedArgs, ref loSrc);
@@ -889,7 +889,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                     // description for the copied work process. Otherwise a new one is built from
                     // the template name and the destination bill.
                     if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "NotUseWorkProcessDescFromTemplate", false) || DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdPPSGeneralProperties", "PropertyName='NotUseWorkProcessDescFromTemplate'", false))
-                        sNewWorkprocessDesc = oPos.Fields["DescriptionText"].sValue;
+                        sNewWorkprocessDesc = oPos.get_Fields("DescriptionText").sValue;
                     else
                         sNewWorkprocessDesc = msGetNewWorkprocessDesc(oClientInfo, lDestComponentID, oComponentPos.oMember.get_lProp("ReferenceKeyID", 0));
                     int lNewWorkprocessID = dorrador.BusinessTasks.Manufacturing.Workprocesses.Functions.mlCopyWorkprocess(oClientInfo, oComponentPos.oMember.get_lProp("ReferenceKeyID", 0), sNewWorkprocessDesc, false);
@@ -903,13 +903,13 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 oComponentPos.gbSave(oClientInfo, lDestComponentID, lNewParentID, false, false);
 
                 //Attribute neue Userattribute ab BasicVersion 2007.1
-                gbCreatePositionAttributeValues(oClientInfo, oComponentPos.lComponentPosID, oPos.Fields["ComponentPosID"].lValue);
+                gbCreatePositionAttributeValues(oClientInfo, oComponentPos.lComponentPosID, oPos.get_Fields("ComponentPosID").lValue);
 
                 DynamicObject oComponentCopiedArgs = new DynamicObject();
                 oComponentCopiedArgs.set_Prop("NewComponentID", lDestComponentID);
                 oComponentCopiedArgs.set_Prop("NewComponentPosID", oComponentPos.lComponentPosID);
                 oComponentCopiedArgs.set_Prop("SrcComponentID", lSrcComponentID);
-                oComponentCopiedArgs.set_Prop("SrcComponentPosID", oPos.Fields["ComponentPosID"].lValue);
+                oComponentCopiedArgs.set_Prop("SrcComponentPosID", oPos.get_Fields("ComponentPosID").lValue);
                 string loSrc = "";
                 SysEvents.gbRaiseAfterEventObject(oClientInfo, "CopyComponent", "PosSaved", "", oComponentCopiedArgs, ref loSrc);
 
@@ -917,7 +917,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 // source is kept in the destination.
                 int lParentID = oComponentPos.lComponentPosID;
                 bCopyComponent2ComponentPos(oClientInfo, lSrcComponentID, lDestComponentID, lDestPosID, 
-                    oPos.Fields["ComponentPosID"].lValue, lParentID);
+                    oPos.get_Fields("ComponentPosID").lValue, lParentID);
                 oPos.MoveNext();
             }
             oPos.Close();
@@ -1084,9 +1084,9 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 sSql = StringFunctions.Replace(sSql, "$6$", lKeyID, true);
                 sSql = StringFunctions.Replace(sSql, "$7$", lKeyVariantID, true);
                 sSql = StringFunctions.Replace(sSql, "$8$", lVersionID, true);
-                // Material positions reference another bill as fixed (-1); all other types are not
+                // Component positions reference another bill as fixed (-1); all other types are not
                 // fixed.
-                if (lTypeID == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial)
+                if (lTypeID == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent)
                     sSql = StringFunctions.Replace(sSql, "$9$", -1, true);
                 else
                     sSql = StringFunctions.Replace(sSql, "$9$", 0, true);
@@ -1134,7 +1134,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                             " AND (ComponentPosTypeID=1 OR ComponentPosTypeID=2)", "tdComponentPos.ReferenceKeyID,tdComponentPos.ReferenceKeyVariantID");
             while (!oPos.EOF)
             {
-                if (!bCheckNewPosition(oClientInfo, lMainProductID, lMainVariantID, oPos.Fields["ReferenceKeyID"].lValue, oPos.Fields["ReferenceKeyVariantID"].lValue, lCounter + 1))
+                if (!bCheckNewPosition(oClientInfo, lMainProductID, lMainVariantID, oPos.get_Fields("ReferenceKeyID").lValue, oPos.get_Fields("ReferenceKeyVariantID").lValue, lCounter + 1))
                 {
                     oPos.Close();
                     return false;
@@ -1155,13 +1155,13 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             string sNewDesc;
             switch (lComponentPosTypeID)
             {
-                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial:
+                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent:
                     sNewDesc = DataMethods.gsGetDBValue(oClientInfo, "DescriptionText", "tdComponents",
                                             "ProductID=" + lReferenceKeyID.ToString() +
                                             " AND VariantID=" + lReferenceKeyVariantID.ToString() +
                                             " AND VersionID=" + lVersionID.ToString());
                     break;
-                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosProduct:
+                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial:
                     sNewDesc = DataMethods.gsGetDBValue(oClientInfo, "ISNULL(Name1,Matchcode)", "tdProducts",
                                             "ProductID=" + lReferenceKeyID.ToString(), "");
                     // A variant adds "-VariantDesc", for example "Bolt-M8".
@@ -1169,11 +1169,11 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                         sNewDesc = sNewDesc + "-" + DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants",
                                              "VariantID=" + lReferenceKeyVariantID.ToString(), "");
                     break;
-                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosWorkprocess:
+                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosWorkProcess:
                     sNewDesc = DataMethods.gsGetDBValue(oClientInfo, "ISNULL(Name1,WorkProcessNumber)", "tdWorkProcesses",
                                 "WorkProcessID=" + lReferenceKeyID.ToString(), "");
                     break;
-                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosDocument:
+                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosText:
                     sNewDesc = DataMethods.gsGetDBValue(oClientInfo, "DocumentDesc", "tdDocuments",
                                     "DocumentID=" + lReferenceKeyID.ToString());
                     break;
@@ -1213,14 +1213,14 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             Recordset oPos;
             switch (lComponentPosTypeID)
             {
-                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial:
+                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent:
                     oPos = DataMethods.grsGetDBRecordset(oclientinfo, "ComponentID,ComponentDecimals,ComponentUnit", "tdComponents",
                                                 "ProductID=" + lReferenceKeyID.ToString() + " AND VariantID=" + lReferenceKeyVariantID.ToString()
                                                 + " AND VersionID=" + lVersionID.ToString());
                     if (!oPos.EOF)
                     {
-                        sBaseUnit = oPos.Fields["ComponentUnit"].sValue;
-                        lBaseDecimals = oPos.Fields["ComponentDecimals"].lValue;
+                        sBaseUnit = oPos.get_Fields("ComponentUnit").sValue;
+                        lBaseDecimals = oPos.get_Fields("ComponentDecimals").lValue;
                     }
                     // The fallback only runs when a lookup actually returned an empty unit. A null
                     // unit, which is what CreatePosition passes in, skips it.
@@ -1230,22 +1230,22 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                                             "ProductID=" + lReferenceKeyID.ToString());
                         if (!oPos.EOF)
                         {
-                            sBaseUnit = oPos.Fields["BaseUnit"].sValue;
-                            lBaseDecimals = oPos.Fields["BaseDecimals"].lValue;
+                            sBaseUnit = oPos.get_Fields("BaseUnit").sValue;
+                            lBaseDecimals = oPos.get_Fields("BaseDecimals").lValue;
                         }
                     }
                     break;
-                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosProduct:
+                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial:
                     oPos = DataMethods.grsGetDBRecordset(oclientinfo, "BaseUnit,BaseDecimals", "tdProducts",
                                        "ProductID=" + lReferenceKeyID.ToString());
                     if (!oPos.EOF)
                     {
-                        sBaseUnit = oPos.Fields["BaseUnit"].sValue;
-                        lBaseDecimals = oPos.Fields["BaseDecimals"].lValue;
+                        sBaseUnit = oPos.get_Fields("BaseUnit").sValue;
+                        lBaseDecimals = oPos.get_Fields("BaseDecimals").lValue;
                     }
                     break;
-                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosWorkprocess:
-                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosDocument:
+                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosWorkProcess:
+                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosText:
                     sBaseUnit = "Stk";
                     lBaseDecimals = 0;
                     break;
@@ -1285,19 +1285,19 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 // VersionID is a dimension value ID. The readable version number is its ValueDesc,
                 // read as an integer.
                 int lVersionValue = DataMethods.glGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues",
-                    "ValueID=" + oComp.Fields["VersionID"].lValue.ToString());
+                    "ValueID=" + oComp.get_Fields("VersionID").lValue.ToString());
                 if (bWithDimensionID)
                 {
                     int lDimensionID = DataMethods.glGetDBValue(oClientInfo, "DimensionID", "tdDimensionValues",
-                            "ValueID=" + oComp.Fields["VersionID"].lValue.ToString());
-                    sRes = sRes + lDimensionID.ToString() + "-" + oComp.Fields["VersionID"].sValue + "$;$"
-                            + oComp.Fields["DescriptionText"].sValue + " - Version " + lVersionValue.ToString();
+                            "ValueID=" + oComp.get_Fields("VersionID").lValue.ToString());
+                    sRes = sRes + lDimensionID.ToString() + "-" + oComp.get_Fields("VersionID").sValue + "$;$"
+                            + oComp.get_Fields("DescriptionText").sValue + " - Version " + lVersionValue.ToString();
                 }
                 else
                 {
-                    sRes = sRes + oComp.Fields["VersionID"].sValue + "$;$"
-                            + oComp.Fields["DescriptionText"].sValue + " - Version " + lVersionValue.ToString()
-                            + " - " + gsGetStatusDesc(oClientInfo, oComp.Fields["Status"].lValue) + "$;$"
+                    sRes = sRes + oComp.get_Fields("VersionID").sValue + "$;$"
+                            + oComp.get_Fields("DescriptionText").sValue + " - Version " + lVersionValue.ToString()
+                            + " - " + gsGetStatusDesc(oClientInfo, oComp.get_Fields("Status").lValue) + "$;$"
                             + lVersionValue.ToString();
                 }
 
@@ -1322,7 +1322,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             while (!oComp.EOF)
             {
                 if (sRes.bIsNotNullOrEmpty()) sRes = sRes + "$!$";
-                sRes = sRes + oComp.Fields["VariantID"].sValue + "$;$" + oComp.Fields["VariantDesc"].sValue;
+                sRes = sRes + oComp.get_Fields("VariantID").sValue + "$;$" + oComp.get_Fields("VariantDesc").sValue;
                 oComp.MoveNext();
             }
             return sRes;
@@ -1334,9 +1334,9 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             Recordset oPos = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdComponentPos",
                                             "ComponentPosID=" + lComponentPosID.ToString());
 
-            return XmlFunctions.gsXMLEncode(oPos.Fields["DescriptionText"].sValue) + " " +
-                DataTypeFunctions.gsFormatNumber(oPos.Fields["Quantity"].cValue, oPos.Fields["ComponentPosDecimals"].lValue) +
-                " " + XmlFunctions.gsXMLEncode(oPos.Fields["ComponentPosUnit"].sValue);
+            return XmlFunctions.gsXMLEncode(oPos.get_Fields("DescriptionText").sValue) + " " +
+                DataTypeFunctions.gsFormatNumber(oPos.get_Fields("Quantity").cValue, oPos.get_Fields("ComponentPosDecimals").lValue) +
+                " " + XmlFunctions.gsXMLEncode(oPos.get_Fields("ComponentPosUnit").sValue);
         }
 
         //liefert die neue Versions-ID einer Stückliste
@@ -1352,7 +1352,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             string sError = "";
             const int MAX_SYSLOCK_TIMEOUT = 10;
 
-            if (!SysLocks.gbSetSysLock(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumSysLockTypes.wfSysLockRecord,"Component_GetNewVersionID", "*", ref sError, MAX_SYSLOCK_TIMEOUT))
+            if (!SysLocks.gbSetSysLock(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumSysLockTypes.wfSysLockTypeExclusive,"Component_GetNewVersionID", "*", ref sError, MAX_SYSLOCK_TIMEOUT))
             {
                 throw new Exception(Dictionary.gsTranslate(oClientInfo, "Neue VersionsID konnte nicht erzeugt werden"));
             }
@@ -1428,7 +1428,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             oPos = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdComponentPos", "ComponentPosID=" + lComponentPosID.ToString());
             if (!oPos.EOF)
             {
-                lIndex = oPos.Fields["PosIndex"].lValue;
+                lIndex = oPos.get_Fields("PosIndex").lValue;
                 if (bSetIndexUp)
                 {
                     if (lIndex > 1)
@@ -1437,8 +1437,8 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                         // neighbour's. A gap in the numbering means no neighbour is found, and
                         // nothing changes.
                         sSql = "UPDATE tdComponentPos SET PosIndex=" + lIndex.ToString() +
-                                " WHERE ComponentID=" + oPos.Fields["ComponentID"].lValue.ToString() +
-                                " AND ParentID=" + oPos.Fields["ParentID"].lValue.ToString() +
+                                " WHERE ComponentID=" + oPos.get_Fields("ComponentID").lValue.ToString() +
+                                " AND ParentID=" + oPos.get_Fields("ParentID").lValue.ToString() +
                                 " AND PosIndex=" + (lIndex - 1).ToString();
                         if (DataMethods2.glDBExecute(oClientinfo, sSql) > 0)
                         {
@@ -1456,12 +1456,12 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 else
                 {
                     if (lIndex < DataMethods.glGetDBValue(oClientinfo, "MAX(PosIndex)", "tdComponentPos",
-                                                "ComponentID=" + oPos.Fields["ComponentID"].lValue.ToString() +
-                                                " AND ParentID=" + oPos.Fields["ParentID"].lValue.ToString()))
+                                                "ComponentID=" + oPos.get_Fields("ComponentID").lValue.ToString() +
+                                                " AND ParentID=" + oPos.get_Fields("ParentID").lValue.ToString()))
                     {
                         sSql = "UPDATE tdComponentPos SET PosIndex=" + lIndex.ToString() +
-                                " WHERE ComponentID=" + oPos.Fields["ComponentID"].lValue.ToString() +
-                                " AND ParentID=" + oPos.Fields["ParentID"].lValue.ToString() +
+                                " WHERE ComponentID=" + oPos.get_Fields("ComponentID").lValue.ToString() +
+                                " AND ParentID=" + oPos.get_Fields("ParentID").lValue.ToString() +
                                 " AND PosIndex=" + (lIndex + 1).ToString();
                         if (DataMethods2.glDBExecute(oClientinfo, sSql) > 0)
                         {
@@ -1499,19 +1499,19 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             oPos = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
             while (!oPos.EOF)
             {
-                cPosQuantity = oPos.Fields["Quantity"].cValue * cQuantity;
-                bFixed = oPos.Fields["ReferenceIsFixed"].bValue;
+                cPosQuantity = oPos.get_Fields("Quantity").cValue * cQuantity;
+                bFixed = oPos.get_Fields("ReferenceIsFixed").bValue;
                 // Each return sits inside the loop, so only the first row of each level is
                 // followed.
                 if (!bFixed)
-                    return gsGetComponentQuantities(oClientInfo, oPos.Fields["ComponentPosID"].lValue, cPosQuantity, false, bIsFixed, lParentPosID, bAllTypes);
+                    return gsGetComponentQuantities(oClientInfo, oPos.get_Fields("ComponentPosID").lValue, cPosQuantity, false, bIsFixed, lParentPosID, bAllTypes);
                 else
                 {
                     lComponentID = DataMethods.glGetDBValue(oClientInfo, "ComponentID", "tdComponents",
-                                                    "ProductID=" + oPos.Fields["ReferenceKeyID"].lValue.ToString() +
-                                                    " AND VariantID=" + oPos.Fields["ReferenceKeyVariantID"].lValue.ToString() +
-                                                    " AND VersionID=" + oPos.Fields["ReferenceKeyVersionID"].lValue.ToString());
-                    return gsGetComponentQuantities(oClientInfo, lComponentID, cPosQuantity, true, true, oPos.Fields["ComponentPosID"].lValue, bAllTypes);
+                                                    "ProductID=" + oPos.get_Fields("ReferenceKeyID").lValue.ToString() +
+                                                    " AND VariantID=" + oPos.get_Fields("ReferenceKeyVariantID").lValue.ToString() +
+                                                    " AND VersionID=" + oPos.get_Fields("ReferenceKeyVersionID").lValue.ToString());
+                    return gsGetComponentQuantities(oClientInfo, lComponentID, cPosQuantity, true, true, oPos.get_Fields("ComponentPosID").lValue, bAllTypes);
                 }
             }
             oPos.Close();
@@ -1526,10 +1526,10 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
         {
             switch (lPosTypeID)
             {
-                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosDocument:
+                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosText:
                     return "";
 
-                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial:
+                case (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent:
                     string sTableName = "Products";
                     return Entities.gsGetEntityDesc(oClientInfo, sTableName, lPosRefID, 1);
 
@@ -1573,7 +1573,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 Collection oComponentMembers = new Collection();
                 Collection oOutCollection = new Collection();
                 bGetPlainComponentMembersPos(oClientInfo, lComponentID, oComponentMembers, bDisolveSubComponents, true,
-                    PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial, true, false, 0, "1.", decimal.One, decimal.One, decimal.One,
+                    PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent, true, false, 0, "1.", decimal.One, decimal.One, decimal.One,
                     false, 0, default(DateTime), false, true);
 
 
@@ -1737,7 +1737,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 Recordset oComponent = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "ProductID=" + lProductID.ToString());
                 if (!oComponent.EOF)
                 {
-                    cWeightMain = WeightUnits.gcConvertKgToUnit(oClientInfo, cWeight, oComponent.Fields["WeightUnit"].sValue);
+                    cWeightMain = WeightUnits.gcConvertKgToUnit(oClientInfo, cWeight, oComponent.get_Fields("WeightUnit").sValue);
                     cWeightReturn = cWeightMain;
                 }
                 else
@@ -1756,7 +1756,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 Recordset cComponent = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponents", "ComponentID=" + lComponentID.ToString());
                 if (!cComponent.EOF)
                 {
-                    cWeightMain = WeightUnits.gcConvertKgToUnit(oClientInfo, cWeight, cComponent.Fields["WeightUnit"].sValue);
+                    cWeightMain = WeightUnits.gcConvertKgToUnit(oClientInfo, cWeight, cComponent.get_Fields("WeightUnit").sValue);
                     cWeightReturn = cWeightMain;
                 }
 
@@ -1798,13 +1798,13 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                                                         + lParentID.ToString() + " ORDER BY PosIndex");
                 while (!oPos.EOF)
                 {
-                    bIsFixed = oPos.Fields["ReferenceIsFixed"].bValue;
+                    bIsFixed = oPos.get_Fields("ReferenceIsFixed").bValue;
                     int lProductID;
-                    if (oPos.Fields["ComponentPosTypeID"].lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial ||
-                        oPos.Fields["ComponentPosTypeID"].lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosProduct)
+                    if (oPos.get_Fields("ComponentPosTypeID").lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent ||
+                        oPos.get_Fields("ComponentPosTypeID").lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial)
                     {
-                        lProductID = oPos.Fields["ReferenceKeyID"].lValue;
-                        if (oPos.Fields["ComponentPosTypeID"].lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosProduct
+                        lProductID = oPos.get_Fields("ReferenceKeyID").lValue;
+                        if (oPos.get_Fields("ComponentPosTypeID").lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial
                              || !bCalculateSubComponent)
                         {
                             Recordset oComponent = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts",
@@ -1815,8 +1815,8 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                                 // Product weight in its own unit × quantity, then converted to kg
                                 // so that mixed units can be added. For example, 500 g × 4 gives 2
                                 // kg.
-                                cWeight = oComponent.Fields["ProductWeight"].cValue * oPos.Fields["BaseQuantity"].cValue * cParentQuantity;
-                                cWeightReturn = WeightUnits.gcConvertToKg(oClientInfo, cWeight, oComponent.Fields["WeightUnit"].sValue);
+                                cWeight = oComponent.get_Fields("ProductWeight").cValue * oPos.get_Fields("BaseQuantity").cValue * cParentQuantity;
+                                cWeightReturn = WeightUnits.gcConvertToKg(oClientInfo, cWeight, oComponent.get_Fields("WeightUnit").sValue);
                             }
                             // The last converted value is added even when no product row was
                             // found, so a missing product repeats the weight of the previous row.
@@ -1826,26 +1826,26 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
 
                     if (!bIsFixed)
                     {
-                        if (bCalculateSubComponent || oPos.Fields["ComponentPosTypeID"].lValue !=
-                                    (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial)
-                            cWeightMain = cWeightMain + cCalculateWeight(oClientInfo, oPos.Fields["ComponentPosID"].lValue,
+                        if (bCalculateSubComponent || oPos.get_Fields("ComponentPosTypeID").lValue !=
+                                    (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent)
+                            cWeightMain = cWeightMain + cCalculateWeight(oClientInfo, oPos.get_Fields("ComponentPosID").lValue,
                                                     bUpdateComponentProduct, bCalculateSubComponent, bUpdateSubComponentProduct,
-                                                    oPos.Fields["BaseQuantity"].cValue * cParentQuantity, false);
+                                                    oPos.get_Fields("BaseQuantity").cValue * cParentQuantity, false);
                     }
                     else
                     {
-                        if (bCalculateSubComponent || oPos.Fields["ComponentPosTypeID"].lValue !=
-                                    (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial)
+                        if (bCalculateSubComponent || oPos.get_Fields("ComponentPosTypeID").lValue !=
+                                    (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent)
                         {
                             lComponentID = DataMethods.glGetDBValue(oClientInfo, "ComponentID", "tdComponents",
-                                                        "ProductID=" + oPos.Fields["ReferenceKeyID"].lValue.ToString() +
-                                                        " AND VariantID=" + oPos.Fields["ReferenceKeyVariantID"].lValue.ToString() +
-                                                        " AND VersionID=" + oPos.Fields["ReferenceKeyVersionID"].lValue.ToString());
+                                                        "ProductID=" + oPos.get_Fields("ReferenceKeyID").lValue.ToString() +
+                                                        " AND VariantID=" + oPos.get_Fields("ReferenceKeyVariantID").lValue.ToString() +
+                                                        " AND VersionID=" + oPos.get_Fields("ReferenceKeyVersionID").lValue.ToString());
                             cSubWeight = default(decimal);
                             // Referenced products whose type is not a resource list are not
                             // resolved into their bill.
                             if (DataMethods.gbDBExistsPQ(oClientInfo, "ProductID", "tdProducts p INNER JOIN tdProductTypes pt ON p.ProductType=pt.ProductTypeID",
-                                                       "pt.IsResourceList=0 AND p.ProductID=@ProductID", new QueryParams("ProductID", oPos.Fields["ReferenceKeyID"].lValue)))
+                                                       "pt.IsResourceList=0 AND p.ProductID=@ProductID", new QueryParams("ProductID", oPos.get_Fields("ReferenceKeyID").lValue)))
                                 lComponentID = 0;
                             if (lComponentID > 0)
                             {
@@ -1859,12 +1859,12 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                         // its bill, each in its own unit.
                         if (bUpdateSubComponentProduct && cSubWeight > decimal.Zero)
                         {
-                            lProductID = oPos.Fields["ReferenceKeyID"].lValue;
+                            lProductID = oPos.get_Fields("ReferenceKeyID").lValue;
                             Recordset oComponent = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts",
                                                         "ProductID=" + lProductID.ToString());
                             if (!oComponent.EOF)
                                 cWeight = WeightUnits.gcConvertKgToUnit(oClientInfo, cSubWeight,
-                                                                        oComponent.Fields["WeightUnit"].sValue);
+                                                                        oComponent.get_Fields("WeightUnit").sValue);
                             if (DataMethods2.glDBUpdate(oClientInfo, "tdProducts", "ProductWeight=" + DataTypeFunctions.Str(cWeight),
                                                     "ProductID=" + lProductID.ToString()) == 0)
                                 oClientInfo.LogSysEvent("wfComponents.Functions.cCalculateComponent:Could'nt update ProductWeight ProductID:" + lProductID.ToString());
@@ -1873,14 +1873,14 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                                                         "ComponentID=" + lComponentID.ToString());
                             if (!cComponent.EOF)
                                 cWeight = WeightUnits.gcConvertKgToUnit(oClientInfo, cSubWeight,
-                                                                        cComponent.Fields["WeightUnit"].sValue);
+                                                                        cComponent.get_Fields("WeightUnit").sValue);
                             if (DataMethods2.glDBUpdate(oClientInfo, "tdComponents", "ComponentWeight=" + DataTypeFunctions.Str(cWeight),
                                                     "ComponentID=" + lComponentID.ToString()) == 0)
                                 oClientInfo.LogSysEvent("wfComponents.Functions.cCalculateComponent:Could'nt update ComponentWeight ComponentID:" + lComponentID.ToString());
                         }
                         // The sub-bill weight is per unit, so it is multiplied here. For example,
                         // 1.5 kg × base quantity 2 × parent 3 gives 9 kg.
-                        cWeightMain = cWeightMain + (cSubWeight * oPos.Fields["BaseQuantity"].cValue * cParentQuantity);
+                        cWeightMain = cWeightMain + (cSubWeight * oPos.get_Fields("BaseQuantity").cValue * cParentQuantity);
                     }
                     oPos.MoveNext();
                 }
@@ -1916,7 +1916,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                                                         + lParentID.ToString() + " ORDER BY PosIndex");
             if (!oPos.EOF)
             {
-                int lComponentID = oPos.Fields["ComponentID"].lValue;
+                int lComponentID = oPos.get_Fields("ComponentID").lValue;
                 // PPSVariantMatching of the bill's product is cached in the session per
                 // ComponentID, so the flag is read once per bill and not once per row.
                 if (!oClientInfo.oSessionCache.gbExistsValue("Components", "Functions", "ComponentVariantMatching_" + lComponentID.ToString()))
@@ -1926,11 +1926,11 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                                                                    "c.ComponentID=" + lComponentID.ToString());
                     oClientInfo.oSessionCache.gbSetValue("Components", "Functions", "ComponentVariantMatching_" + lComponentID.ToString(), lComponentVariantMatching);
                 }
-                bool bVariantMatching = oClientInfo.oSessionCache.glGetValue("Components", "Functions", "ComponentVariantMatching_" + lComponentID.ToString()) != 0;
+                bool bVariantMatching = oClientInfo.oSessionCache.glGetValue("Components", "Functions", "ComponentVariantMatching_" + lComponentID.ToString(), 0) != 0;
                 while (!oPos.EOF)
                 {
-                    int lIsFixed = oPos.Fields["ReferenceIsFixed"].lValue;
-                    bool lIsQuantityFixed = oPos.Fields["IsQuantityFixed"].bValue;
+                    int lIsFixed = oPos.get_Fields("ReferenceIsFixed").lValue;
+                    bool lIsQuantityFixed = oPos.get_Fields("IsQuantityFixed").bValue;
                     decimal cMyParentQuantity;
                     decimal cMyBaseParentQuantity;
 
@@ -1950,16 +1950,16 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                     bool bIgnorePosForCreatingList = false;
                     if (bSubExternalProduction)
                     {
-                        if (oPos.Fields["ComponentPosTypeID"].lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial)
+                        if (oPos.get_Fields("ComponentPosTypeID").lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent)
                         {
                             // Under bSubExternalProduction, external-production material rows with
                             // type 10 or 3 are listed, depending on general properties. When
                             // listed this way, their subtree is not expanded.
-                            if (oPos.Fields["ExternalProduction"].lValue == 10)
+                            if (oPos.get_Fields("ExternalProduction").lValue == 10)
                             {
                                 bIgnorePosForCreatingList = GeneralProperties.gbGetGeneralProperty(oClientInfo, "ExternalProduction10_ComponentHandlingFlag", true);
                             }
-                            else if (oPos.Fields["ExternalProduction"].lValue == 3)
+                            else if (oPos.get_Fields("ExternalProduction").lValue == 3)
                             {
                                 bIgnorePosForCreatingList = GeneralProperties.gbGetGeneralProperty(oClientInfo, "External_ComponentHandlingFlag", false);
                             }
@@ -1967,37 +1967,37 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                         }
                     }
 
-                    bool bDoCreatingList = !bCheckPrintable || oPos.Fields["IsPrintable"].bValue || !bCheckPrintable;
+                    bool bDoCreatingList = !bCheckPrintable || oPos.get_Fields("IsPrintable").bValue || !bCheckPrintable;
                     // A row is listed when its type matches the filter (0 means all), when it is a
                     // fixed material row kept as a product, or when it is listed as external
                     // production.
                     if (bDoCreatingList)
-                        bDoCreatingList = ((lOnlyPosTypes == 0 || lOnlyPosTypes == (PublicEnums.wfEnumComponentPosTypes)oPos.Fields["ComponentPosTypeID"].lValue)
-                                                || (lIsFixed != 0 & !bDisolveSubComponents & !(bComponentAsProduct == false) & oPos.Fields["ComponentPosTypeID"].lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial)) || bIgnorePosForCreatingList;
+                        bDoCreatingList = ((lOnlyPosTypes == 0 || lOnlyPosTypes == (PublicEnums.wfEnumComponentPosTypes)oPos.get_Fields("ComponentPosTypeID").lValue)
+                                                || (lIsFixed != 0 & !bDisolveSubComponents & !(bComponentAsProduct == false) & oPos.get_Fields("ComponentPosTypeID").lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent)) || bIgnorePosForCreatingList;
 
                     if (bDoCreatingList)
                     {
                         oClassNew = new DynamicObject();
 
-                        oClassNew.set_Prop("Quantity", oPos.Fields["Quantity"].cValue * cMyParentQuantity);
-                        oClassNew.set_Prop("BaseQuantity", oPos.Fields["BaseQuantity"].cValue * cMyBaseParentQuantity);
-                        oClassNew.set_Prop("BaseUnit", oPos.Fields["BaseUnit"].sValue);
-                        oClassNew.set_Prop("CalcQuantity", oPos.Fields["Quantity"].cValue * cMyParentQuantity * cCalcQuantity);
-                        oClassNew.set_Prop("CalcBaseQuantity", oPos.Fields["BaseQuantity"].cValue * cMyBaseParentQuantity * cCalcQuantity);
-                        oClassNew.set_Prop("ComponentPosID", oPos.Fields["ComponentPosID"].lValue);
-                        oClassNew.set_Prop("ReferenceKeyID", oPos.Fields["ReferenceKeyID"].lValue);
-                        oClassNew.set_Prop("ReferenceKeyVersionID", oPos.Fields["ReferenceKeyVersionID"].lValue);
-                        int lReferenceKeyVariantID = oPos.Fields["ReferenceKeyVariantID"].lValue;
+                        oClassNew.set_Prop("Quantity", oPos.get_Fields("Quantity").cValue * cMyParentQuantity);
+                        oClassNew.set_Prop("BaseQuantity", oPos.get_Fields("BaseQuantity").cValue * cMyBaseParentQuantity);
+                        oClassNew.set_Prop("BaseUnit", oPos.get_Fields("BaseUnit").sValue);
+                        oClassNew.set_Prop("CalcQuantity", oPos.get_Fields("Quantity").cValue * cMyParentQuantity * cCalcQuantity);
+                        oClassNew.set_Prop("CalcBaseQuantity", oPos.get_Fields("BaseQuantity").cValue * cMyBaseParentQuantity * cCalcQuantity);
+                        oClassNew.set_Prop("ComponentPosID", oPos.get_Fields("ComponentPosID").lValue);
+                        oClassNew.set_Prop("ReferenceKeyID", oPos.get_Fields("ReferenceKeyID").lValue);
+                        oClassNew.set_Prop("ReferenceKeyVersionID", oPos.get_Fields("ReferenceKeyVersionID").lValue);
+                        int lReferenceKeyVariantID = oPos.get_Fields("ReferenceKeyVariantID").lValue;
                         // With variant matching, a mandatory-dimension component gets the variant
                         // that matches the bill's own variant. If matching fails, the error is
                         // logged and the stored variant is kept.
                         if (lReferenceKeyVariantID > 0)
                         {
                             if (bVariantMatching && DataMethods.gbDBExists(oClientInfo, "*", "tdComponentPosTypes", "HasVariants<>0 AND ComponentPosTypeID=" +
-                                                                         oPos.Fields["ComponentPosTypeID"].lValue.ToString()))
+                                                                         oPos.get_Fields("ComponentPosTypeID").lValue.ToString()))
                             {
                                 if (DataMethods.gbDBExists(oClientInfo, "*", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID",
-                                                            "d.Mandetory=-1 AND pd.ProductID=" + oPos.Fields["ReferenceKeyID"].lValue.ToString()))
+                                                            "d.Mandetory=-1 AND pd.ProductID=" + oPos.get_Fields("ReferenceKeyID").lValue.ToString()))
                                 {
                                     int lComponentVariantTmp = DataMethods.glGetDBValue(oClientInfo, "VariantID", "tdComponents",
                                                                                                 "ComponentID=" + lComponentID.ToString());
@@ -2005,7 +2005,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                                     {
                                         try
                                         {
-                                            int lNewReferenceVariantID = glGetVariantID(oClientInfo, lComponentVariantTmp, oPos.Fields["ReferenceKeyID"].lValue, lReferenceKeyVariantID);
+                                            int lNewReferenceVariantID = glGetVariantID(oClientInfo, lComponentVariantTmp, oPos.get_Fields("ReferenceKeyID").lValue, lReferenceKeyVariantID);
                                             if (lNewReferenceVariantID > 0)
                                             {
                                                 lReferenceKeyVariantID = lNewReferenceVariantID;
@@ -2021,36 +2021,36 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                         }
                         oClassNew.set_Prop("ReferenceKeyVariantID", lReferenceKeyVariantID);
                         oClassNew.set_Prop("ReferenceIsFixed", lIsFixed);
-                        oClassNew.set_Prop("PosIndex", oPos.Fields["PosIndex"].lValue);
-                        oClassNew.set_Prop("ParentID", oPos.Fields["ParentID"].lValue);
+                        oClassNew.set_Prop("PosIndex", oPos.get_Fields("PosIndex").lValue);
+                        oClassNew.set_Prop("ParentID", oPos.get_Fields("ParentID").lValue);
                         oClassNew.set_Prop("Entity", DataMethods.gsGetDBValueCache(oClientInfo, "EntityName", "tdComponentPosTypes",
-                                                                            "ComponentPosTypeID=" + oPos.Fields["ComponentPosTypeID"].lValue.ToString()));
+                                                                            "ComponentPosTypeID=" + oPos.get_Fields("ComponentPosTypeID").lValue.ToString()));
                         // Type 4 rows show their description as the reference number.
-                        if (oPos.Fields["ComponentPosTypeID"].lValue == 4)
-                            oClassNew.set_Prop("ReferenceNumber", oPos.Fields["DescriptionText"].sValue);
+                        if (oPos.get_Fields("ComponentPosTypeID").lValue == 4)
+                            oClassNew.set_Prop("ReferenceNumber", oPos.get_Fields("DescriptionText").sValue);
                         else
-                            oClassNew.set_Prop("ReferenceNumber", gsGetTypeNumber(oClientInfo, oPos.Fields["ComponentPosTypeID"].lValue, oPos.Fields["ReferenceKeyID"].lValue));
-                        oClassNew.set_Prop("DescriptionText", oPos.Fields["DescriptionText"].sValue);
-                        oClassNew.set_Prop("ComponentPosDecimals", oPos.Fields["ComponentPosDecimals"].lValue);
-                        oClassNew.set_Prop("ComponentPosTypeID", oPos.Fields["ComponentPosTypeID"].lValue);
+                            oClassNew.set_Prop("ReferenceNumber", gsGetTypeNumber(oClientInfo, oPos.get_Fields("ComponentPosTypeID").lValue, oPos.get_Fields("ReferenceKeyID").lValue));
+                        oClassNew.set_Prop("DescriptionText", oPos.get_Fields("DescriptionText").sValue);
+                        oClassNew.set_Prop("ComponentPosDecimals", oPos.get_Fields("ComponentPosDecimals").lValue);
+                        oClassNew.set_Prop("ComponentPosTypeID", oPos.get_Fields("ComponentPosTypeID").lValue);
                         oClassNew.set_Prop("Level", sParentLevel + lPosCounter.ToString() + "&nbsp;");
-                        oClassNew.set_Prop("ExternalProduction", oPos.Fields["ExternalProduction"].lValue);
-                        oClassNew.set_Prop("ComponentPosTypeID", oPos.Fields["ComponentPosTypeID"].lValue);
+                        oClassNew.set_Prop("ExternalProduction", oPos.get_Fields("ExternalProduction").lValue);
+                        oClassNew.set_Prop("ComponentPosTypeID", oPos.get_Fields("ComponentPosTypeID").lValue);
 
 
-                        if (oPos.Fields["ComponentPosTypeID"].lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial ||
-                            oPos.Fields["ComponentPosTypeID"].lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosProduct)
+                        if (oPos.get_Fields("ComponentPosTypeID").lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent ||
+                            oPos.get_Fields("ComponentPosTypeID").lValue == (int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial)
                         {
                             // Three stock figures are supplied: the requested proof type, type 3
                             // (stock without demand), and type 1 (with demand).
                             oClassNew.set_Prop("StockProofQuantity", gcGetProductStock(oClientInfo,
-                                                                            oPos.Fields["ReferenceKeyID"].lValue, lReferenceKeyVariantID, dtStockProofDate, lStockProofType, 0, bStockAllDivisions));
-                            oClassNew.set_Prop("StockQuantity", gcGetProductStock(oClientInfo, oPos.Fields["ReferenceKeyID"].lValue, lReferenceKeyVariantID, dtStockProofDate, 3, 0, bStockAllDivisions));
-                            oClassNew.set_Prop("DispoQuantity", gcGetProductStock(oClientInfo, oPos.Fields["ReferenceKeyID"].lValue, lReferenceKeyVariantID, dtStockProofDate, 1, 0, bStockAllDivisions));
-                            oClassNew.set_Prop("ComponentPosUnit", oPos.Fields["ComponentPosUnit"].sValue);
-                            oClassNew.set_Prop("Name1", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=" + oPos.Fields["ReferenceKeyID"].lValue.ToString()));
-                            oClassNew.set_Prop("Name2", DataMethods.gsGetDBValue(oClientInfo, "Name2", "tdProducts", "ProductID=" + oPos.Fields["ReferenceKeyID"].lValue.ToString()));
-                            oClassNew.set_Prop("EANNumber", DataMethods.gsGetDBValue(oClientInfo, "EANNumber", "tdProducts", "ProductID=" + oPos.Fields["ReferenceKeyID"].lValue.ToString()));
+                                                                            oPos.get_Fields("ReferenceKeyID").lValue, lReferenceKeyVariantID, dtStockProofDate, lStockProofType, 0, bStockAllDivisions));
+                            oClassNew.set_Prop("StockQuantity", gcGetProductStock(oClientInfo, oPos.get_Fields("ReferenceKeyID").lValue, lReferenceKeyVariantID, dtStockProofDate, 3, 0, bStockAllDivisions));
+                            oClassNew.set_Prop("DispoQuantity", gcGetProductStock(oClientInfo, oPos.get_Fields("ReferenceKeyID").lValue, lReferenceKeyVariantID, dtStockProofDate, 1, 0, bStockAllDivisions));
+                            oClassNew.set_Prop("ComponentPosUnit", oPos.get_Fields("ComponentPosUnit").sValue);
+                            oClassNew.set_Prop("Name1", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=" + oPos.get_Fields("ReferenceKeyID").lValue.ToString()));
+                            oClassNew.set_Prop("Name2", DataMethods.gsGetDBValue(oClientInfo, "Name2", "tdProducts", "ProductID=" + oPos.get_Fields("ReferenceKeyID").lValue.ToString()));
+                            oClassNew.set_Prop("EANNumber", DataMethods.gsGetDBValue(oClientInfo, "EANNumber", "tdProducts", "ProductID=" + oPos.get_Fields("ReferenceKeyID").lValue.ToString()));
 
                             //Preis aus Produktstock zusätzlich mitliefern.
                             bool bDivisionDependency = DataMethods.gbGetDBValue(oClientInfo, "DivisionDependency", "tdProducts", "ProductID="
@@ -2060,10 +2060,10 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                             // dependent.
                             if (bDivisionDependency) lDivisionNr = oClientInfo.oClientProperties.lDivisionNr; else lDivisionNr = 0;
                             oClassNew.set_Prop("LastPurchasePrice", DataMethods.gcGetDBValue(oClientInfo, "LastPurchasePrice", "tdProductStockInfo", "ProductID=" +
-                              oPos.Fields["ReferenceKeyID"].lValue.ToString() + " AND DivisionNr=" + lDivisionNr.ToString()));
+                              oPos.get_Fields("ReferenceKeyID").lValue.ToString() + " AND DivisionNr=" + lDivisionNr.ToString()));
 
                             oClassNew.set_Prop("CalcPurchasePrice", DataMethods.gcGetDBValue(oClientInfo, "CalcPurchasePrice", "tdProductStockInfo", "ProductID=" +
-                              oPos.Fields["ReferenceKeyID"].lValue.ToString() + " AND DivisionNr=" + lDivisionNr.ToString()));
+                              oPos.get_Fields("ReferenceKeyID").lValue.ToString() + " AND DivisionNr=" + lDivisionNr.ToString()));
                             oClassNew.set_Prop("IsStock", DataMethods.gbGetDBValue(oClientInfo, "IsStock",
                               "tdProducts p INNER JOIN tdProductTypes pt ON p.ProductType=pt.ProductTypeID",
                               "p.ProductID=" + oPos.get_Item("ReferenceKeyID").lValue.ToString()));
@@ -2104,7 +2104,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                         // Rows reached through a fixed reference get the referring position ID and
                         // the static mlTreeNodeCount appended, so that repeated sub-bills have
                         // different keys.
-                        oClassNew.set_Prop("TreeLevel", oPos.Fields["ComponentID"].sValue + "-" + oPos.Fields["ComponentPosID"].sValue);
+                        oClassNew.set_Prop("TreeLevel", oPos.get_Fields("ComponentID").sValue + "-" + oPos.get_Fields("ComponentPosID").sValue);
                         if (bIsFixed)
                             oClassNew.set_Prop("TreeLevel", oClassNew.get_sProp("TreeLevel", "") + "-"
                                                     + lParentPosID.ToString() + "-" + mlTreeNodeCount.ToString());
@@ -2117,32 +2117,32 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                         // Type 1 rows with a non-negative ReferenceIsFixed are expanded through
                         // their own child rows. A fixed row (-1) is expanded through the
                         // referenced bill, and only when sub-assemblies are resolved.
-                        if (oPos.Fields["ComponentPosTypeID"].lValue == 1)
+                        if (oPos.get_Fields("ComponentPosTypeID").lValue == 1)
                         {
                             if (lIsFixed >= 0)
-                                bGetPlainComponentMembersPos(oClientInfo, oPos.Fields["ComponentPosID"].lValue, colMembers, bDisolveSubComponents,
+                                bGetPlainComponentMembersPos(oClientInfo, oPos.get_Fields("ComponentPosID").lValue, colMembers, bDisolveSubComponents,
                                   bComponentAsProduct, lOnlyPosTypes, false, bIsFixed, lParentPosID,
                                   sParentLevel + DataTypeFunctions.gsCStr(lPosCounter) + ".",
-                                  oPos.Fields["Quantity"].cValue * cMyParentQuantity, oPos.Fields["BaseQuantity"].cValue * cMyBaseParentQuantity, cCalcQuantity, bCheckPrintable, lStockProofType, dtStockProofDate, bSubExternalProduction, bStockAllDivisions);
+                                  oPos.get_Fields("Quantity").cValue * cMyParentQuantity, oPos.get_Fields("BaseQuantity").cValue * cMyBaseParentQuantity, cCalcQuantity, bCheckPrintable, lStockProofType, dtStockProofDate, bSubExternalProduction, bStockAllDivisions);
                             else if (bDisolveSubComponents)
                             {
                                 int lComponentIDTmp = DataMethods.glGetDBValue(oClientInfo, "ComponentID", "tdComponents", "ProductID=" +
-                                  oPos.Fields["ReferenceKeyID"].lValue.ToString() + " AND VariantID=" + oPos.Fields["ReferenceKeyVariantID"].lValue.ToString() + " AND VersionID=" + oPos.Fields["ReferenceKeyVersionID"].lValue.ToString());
+                                  oPos.get_Fields("ReferenceKeyID").lValue.ToString() + " AND VariantID=" + oPos.get_Fields("ReferenceKeyVariantID").lValue.ToString() + " AND VersionID=" + oPos.get_Fields("ReferenceKeyVersionID").lValue.ToString());
                                 bGetPlainComponentMembersPos(oClientInfo, lComponentIDTmp, colMembers, bDisolveSubComponents,
                                   bComponentAsProduct, lOnlyPosTypes, true, bIsFixed, lParentPosID,
-                                  sParentLevel + DataTypeFunctions.gsCStr(lPosCounter) + ".", oPos.Fields["Quantity"].cValue * cMyParentQuantity,
-                                  oPos.Fields["BaseQuantity"].cValue * cMyBaseParentQuantity, cCalcQuantity, bCheckPrintable, lStockProofType, dtStockProofDate, bSubExternalProduction, bStockAllDivisions);
+                                  sParentLevel + DataTypeFunctions.gsCStr(lPosCounter) + ".", oPos.get_Fields("Quantity").cValue * cMyParentQuantity,
+                                  oPos.get_Fields("BaseQuantity").cValue * cMyBaseParentQuantity, cCalcQuantity, bCheckPrintable, lStockProofType, dtStockProofDate, bSubExternalProduction, bStockAllDivisions);
                             }
                         }
                         else
-                            bGetPlainComponentMembersPos(oClientInfo, oPos.Fields["ComponentPosID"].lValue, colMembers, bDisolveSubComponents,
+                            bGetPlainComponentMembersPos(oClientInfo, oPos.get_Fields("ComponentPosID").lValue, colMembers, bDisolveSubComponents,
                                   bComponentAsProduct, lOnlyPosTypes, false, bIsFixed, lParentPosID,
                                   sParentLevel + DataTypeFunctions.gsCStr(lPosCounter) + ".",
-                                  oPos.Fields["Quantity"].cValue * cMyParentQuantity, oPos.Fields["BaseQuantity"].cValue * cMyBaseParentQuantity, cCalcQuantity, bCheckPrintable, lStockProofType, dtStockProofDate, bSubExternalProduction, bStockAllDivisions);
+                                  oPos.get_Fields("Quantity").cValue * cMyParentQuantity, oPos.get_Fields("BaseQuantity").cValue * cMyBaseParentQuantity, cCalcQuantity, bCheckPrintable, lStockProofType, dtStockProofDate, bSubExternalProduction, bStockAllDivisions);
                     }
                     // Only listed-printable rows advance the outline counter, so hidden rows do
                     // not leave gaps in the "Level" numbers.
-                    if (!bCheckPrintable || oPos.Fields["IsPrintable"].bValue || !bCheckPrintable)
+                    if (!bCheckPrintable || oPos.get_Fields("IsPrintable").bValue || !bCheckPrintable)
                         lPosCounter++;
                     oPos.MoveNext();
                 }
@@ -2267,7 +2267,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             lComponentID = oRS[0].lValue;
             lVersionID = oRS[1].lValue;
             sWhere = "ComponentPosTypeID=" +
-                             ((int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial).ToString()
+                             ((int)PublicEnums.wfEnumComponentPosTypes.wfComponentPosComponent).ToString()
                              + " AND ReferenceIsFixed=-1 "
                              + " AND ReferenceKeyID=" + lProductID.ToString() +
                              " AND ReferenceKeyVariantID=" + lVariantID.ToString();
@@ -2432,7 +2432,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                     }
                 }
                 else
-                    lDimensionTypeID = oRS.Fields["DimensionTypeID"].lValue;
+                    lDimensionTypeID = oRS.get_Fields("DimensionTypeID").lValue;
                 oRS.Close();
 
                 oRS = DataMethods.grsGetDBRecordset(oClientInfo, "DimensionID", "tdDimensions", "DimensionType="
@@ -2451,7 +2451,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                     }
                 }
                 else
-                    lDimensionID = oRS.Fields["DimensionID"].lValue;
+                    lDimensionID = oRS.get_Fields("DimensionID").lValue;
                 return lDimensionID;
             }
             catch (Exception ex)
@@ -2485,7 +2485,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 }
                 else
                 {
-                    lVersionDimensionTypeID = oRS.Fields["DimensionTypeID"].lValue;
+                    lVersionDimensionTypeID = oRS.get_Fields("DimensionTypeID").lValue;
                 }
                 oRS.Close();
 
@@ -2500,7 +2500,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 }
                 else
                 {
-                    lVersionDimensionID = oRS.Fields["DimensionID"].lValue;
+                    lVersionDimensionID = oRS.get_Fields("DimensionID").lValue;
                     lVersionDimensionValueID = DataMethods.glGetDBValue(oClientInfo, "ValueID", "tdDimensionValues", "DimensionID="
                                                         + lVersionDimensionID.ToString() + " AND ValueDesc=" + lVersionValue.ToString());
                 }
@@ -2537,7 +2537,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 }
                 else
                 {
-                    lVersionDimensionTypeID = oRS.Fields["DimensionTypeID"].lValue;
+                    lVersionDimensionTypeID = oRS.get_Fields("DimensionTypeID").lValue;
                 }
                 oRS.Close();
 
@@ -2553,7 +2553,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 }
                 else
                 {
-                    lVersionDimensionID = oRS.Fields["DimensionID"].lValue;
+                    lVersionDimensionID = oRS.get_Fields("DimensionID").lValue;
                     lNewVersionID = dorrador.Sys.Data.RecordID.glGetNextRecordID(oClientInfo, "tdDimensionValues");
                     sSql = "INSERT tdDimensionValues(ValueID,DimensionID,ValueDesc,IsExpired) VALUES(" + lNewVersionID.ToString()
                                                 + "," + lVersionDimensionID.ToString() + "," + lVersionValue.ToString() + ",0)";

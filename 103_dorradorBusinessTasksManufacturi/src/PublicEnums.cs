@@ -66,5 +66,16 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             /// </summary>
             wfCreateProductionOrderDirect = 3,
         }
+        /// <summary>
+        /// tdComponents.Status of a bill-of-materials version.
+        /// </summary>
+        public enum wfEnumComponentStatus : int
+        {
+            wfComponentStatusDevelopment = 0,
+            wfComponentStatusRelease = 1,
+            wfComponentStatusObsolete = 2,
+            wfComponentStatusBlock = 3,
+            wfComponentStatusListOfParts = 4
+        }
     }
 }

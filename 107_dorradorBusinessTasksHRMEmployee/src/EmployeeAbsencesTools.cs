@@ -169,8 +169,8 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             oAppointment.oMember.set_Prop("TaskType", 5);
             var oTaskRes = new BusinessTasks.Base.General.AppointmentResource();
             oTaskRes.lResourceID = lResourceID;
-            oAppointment.AppointmentResources.bAdd(oTaskRes);
-            return oAppointment.glSave(oClientInfo,false);
+            oAppointment.AppointmentResources.bAdd(oTaskRes, -1);
+            return oAppointment.glSave(oClientInfo, false, false);
         }
         /// <summary>
         /// lEmployeeID decides whose calendar gets the entry, and the requester's name is read from
@@ -243,7 +243,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                 sUser = DataMethods.gsGetDBValuePQ(oClientInfo, "UserInitials", "tdResources", "ResourceID=@ResourceID", new QueryParams("ResourceID", lResourceID), "",
                 PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-            string sTaskDesc = string.Format("{0} {1} ({2}).", sUserName, Dictionary.gsTranslate(oClientInfo, "Abwesenheit"), msGetLeaveRequestStatusDescShort(oClientInfo, (int)PublicEnums.wfEmployeeLeaveRequestStatus.statusPlanned));
+            string sTaskDesc = string.Format("{0} {1} ({2}).", sUserName, Dictionary.gsTranslate(oClientInfo, "Abwesenheit"), msGetLeaveRequestStatusDescShort(oClientInfo, (int)Status.Requested));
             return glCreateAppointment(oClientInfo, sUser, sTaskDesc, dtTaskDate, dtTaskDueDate, lResourceID);
         }
         #endregion
@@ -715,8 +715,8 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
 
 
             //im Falle des Status ABGELEHNT Genehmigter  sollte wieder rückgängig gemacht werden
-            if (lPreStatus == (int)PublicEnums.wfEmployeeLeaveRequestStatus.statusUnGranted ||
-                lPreStatus == (int)PublicEnums.wfEmployeeLeaveRequestStatus.statusSubstituteUnGranted)
+            if (lPreStatus == (int)Status.Denied ||
+                lPreStatus == (int)Status.DeniedByReplacement)
             {
                 cVacationDaysTaken = rs["VacationDaysTaken"].cValue + cAbsenceDayCount;
                 cRemainingVacationDays = rs["RemainingVacationDays"].cValue - cAbsenceDayCount;

@@ -10,6 +10,8 @@ using System.Text;
 using dorrador.BusinessTasks.Base;
 using dorrador.BusinessTasks.Base.General;
 using dorrador.BusinessTasks.Base.Updates.General;
+using EmployeeLeaveRequestStatusesEnum = dorrador.BusinessTasks.HRMEmployeeAbsences.Status;
+using TaskTypes = dorrador.BusinessTasks.Base.General.enumTaskType;
 
 namespace dorrador.BusinessTasks.HRMEmployeeAbsences
 {
@@ -740,7 +742,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                         if (ApprovalEmployeeID == 0 || mbIsApprovalEmployeeAbsent())
                         {
                             sError = Dictionary.gsTranslate(oClientInfo, "Momentan kann ihr Abwesenheitsantrag nicht bearbeitet werden. Befugte Vorgesetzte sind ihrerseits nicht anwesend.");
-                            lError = (int)pmError.ApproverAbsentError;
+                            lError = (int)ErrorCode.ApprovalEmployeeAbsent;
                             return false;
                         }
                     }

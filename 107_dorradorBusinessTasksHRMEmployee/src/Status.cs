@@ -12,7 +12,12 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
         Denied = 3,
         ReplacementRequested = 4,
         ApprovedByReplacement = 5,
-        DeniedByReplacement = 6
+        DeniedByReplacement = 6,
+        Canceled = 7,
+        ChanceRequested = 8,
+        Decissioned = Approved,
+        Declined = Denied,
+        ChangeApprovalRequested = ReplacementRequested
     }
 }
 #pragma warning restore CS1591

@@ -177,7 +177,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
                     // Only products whose product type is flagged IsStock are checked against
                     // stock. Other products do not limit the quantity. The query reads uncommitted
                     // data.
-                    if (DataMethods.gbGetDBValuePQ(oClientInfo, "pt.IsStock", "tdProducts p INNER JOIN tdProductTypes pt ON p.ProductType=pt.ProductTypeID", "p.ProductID=@ProductID", oParams, false, PublicEnums.wfEnumDataSources.wfDataSourceData))
+                    if (DataMethods.gbGetDBValuePQ(oClientInfo, "pt.IsStock", "tdProducts p INNER JOIN tdProductTypes pt ON p.ProductType=pt.ProductTypeID", "p.ProductID=@ProductID", oParams, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         // Lager
                         cStock = StockProductInfo.gcGetProductStock(oClientInfo, lProductID, lStockWarehouseID, oPPSOrderPos.oMember.get_sProp("PosUnit", ""));

@@ -100,7 +100,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
                     // with the selected group's tree. For example, a tree "0102" of length 4
                     // matches "0102", "010203" and so on. An unknown group name yields "", and
                     // LEFT(...,0)='' then matches every product.
-                    string sProductGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    string sProductGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     sWhereItemList = DataTools.gsClauseAnd(sWhereItemList, "EXISTS(SELECT * FROM tdProducts p INNER JOIN tdProductGroups pg ON p.ProductGroup=pg.ProductGroupName WHERE p.ProductID=c.ProductID AND LEFT(ISNULL(ProductGroupTree,'')," + sProductGroupTree.Length.ToString()+ ")=" + sProductGroupTree.gs2Sql() + ")");
                 }
                 else
@@ -178,7 +178,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             // ComponentID of 0 is excluded as a side effect.
             sbIDList.bAppend(0);
             sWhereItemList2 = StringFunctions.Replace(sWhereItemList, "$ComponentIDs$", sbIDList.sString);
-            Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, "c.ComponentID", "tdComponents c", sWhereItemList2, "", "ComponentNumber ASC", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, "c.ComponentID", "tdComponents c", sWhereItemList2, "", "ComponentNumber ASC", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The outer loop repeats the query with the growing exclusion list until it returns no
             // rows. Each round appends its IDs both to the result and to the exclusion list.
             while (!oRs.EOF)
@@ -196,7 +196,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
                     oRs.MoveNext();
                 }
                 sWhereItemList2 = StringFunctions.Replace(sWhereItemList, "$ComponentIDs$", sbIDList.sString);
-                oRs = DataMethods.grsGetDBRecordset(oClientInfo, "c.ComponentID", "tdComponents c", sWhereItemList2, "", "ComponentNumber ASC", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                oRs = DataMethods.grsGetDBRecordset(oClientInfo, "c.ComponentID", "tdComponents c", sWhereItemList2, "", "ComponentNumber ASC", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             // Final pass. The same filters are rebuilt with the collected IDs inserted directly
             // instead of through the placeholder. Any matching component not yet listed is
@@ -210,7 +210,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             {
                 if (bWithSubGroups)
                 {
-                    string sProductGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    string sProductGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     sWhereItemList = DataTools.gsClauseAnd(sWhereItemList, "EXISTS(SELECT * FROM tdProducts p INNER JOIN tdProductGroups pg ON p.ProductGroup=pg.ProductGroupName WHERE p.ProductID=c.ProductID AND LEFT(ISNULL(ProductGroupTree,'')," + sProductGroupTree.Length.ToString() + ")=" + sProductGroupTree.gs2Sql() + ")");
                 }
                 else
@@ -232,7 +232,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             }
             // sbIDList always holds at least the seed 0, so this NOT IN list is never empty.
             sWhereItemList = DataTools.gsClauseAnd(sWhereItemList, "c.ComponentID NOT IN (" + sbIDList.sString + ")");
-            oRs = DataMethods.grsGetDBRecordset(oClientInfo, "c.ComponentID", "tdComponents c", sWhereItemList, "", "ComponentNumber ASC", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            oRs = DataMethods.grsGetDBRecordset(oClientInfo, "c.ComponentID", "tdComponents c", sWhereItemList, "", "ComponentNumber ASC", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oRs.EOF)
             {
                 if (!bFirst)
@@ -287,7 +287,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 
             // Status is read before the transaction. It decides whether this is a released version
             // that must be versioned or restored.
-            int lStatusVersionID = DataMethods.glGetDBValue(oClientInfo, "Status", "tdComponents", "ComponentID=" + DataTypeFunctions.glCInt(sItemID).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            int lStatusVersionID = DataMethods.glGetDBValue(oClientInfo, "Status", "tdComponents", "ComponentID=" + DataTypeFunctions.glCInt(sItemID).ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             int lSalesOrderID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sStartValues, "//txtSalesOrderID", ""));
             int lProjectID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sStartValues, "//txtProjectID", ""));
@@ -308,11 +308,11 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
                     int lProductIDNew = 0;
                     int lVariantIDNew = 0;
                     int lVersionIDMax = 0;
-                    lProductIDNew = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdComponents", "ComponentID=" + DataTypeFunctions.glCInt(sItemID).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
-                    lVariantIDNew = DataMethods.glGetDBValue(oClientInfo, "VariantID", "tdComponents", "ComponentID=" + DataTypeFunctions.glCInt(sItemID).ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    lProductIDNew = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdComponents", "ComponentID=" + DataTypeFunctions.glCInt(sItemID).ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    lVariantIDNew = DataMethods.glGetDBValue(oClientInfo, "VariantID", "tdComponents", "ComponentID=" + DataTypeFunctions.glCInt(sItemID).ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // The new version number is derived from the highest VersionID of the same
                     // product and variant. If no row exists, the default 0 is passed on.
-                    lVersionIDMax = DataMethods.glGetDBValue(oClientInfo, "max(Versionid)", "tdComponents", "Productid=" + lProductIDNew.ToString() + " and Variantid=" + lVariantIDNew.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    lVersionIDMax = DataMethods.glGetDBValue(oClientInfo, "max(Versionid)", "tdComponents", "Productid=" + lProductIDNew.ToString() + " and Variantid=" + lVariantIDNew.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     lVersionIDNew = ComponentsFunctions.lGetNewVersionID(oClientInfo, lVersionIDMax);
                     int lNewStlID = ComponentsFunctions.lCopyComponent(oClientInfo, DataTypeFunctions.glCInt(sItemID), lVersionIDNew, -1, 0, true);
                     lComponentIDToDelete = lNewStlID;
@@ -518,7 +518,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
                     return false;
                 }
             }
-            Recordset oRsComponentPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponentPos", "ComponentID=" + lComponentID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset oRsComponentPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponentPos", "ComponentID=" + lComponentID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             string sDesc;
             string sBaseUnit;
@@ -527,17 +527,17 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 
             // The external-production type is taken from the first position's row only. It is used
             // to choose the new type for every position that matches.
-            Recordset oExtProdType = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponentPosExternalProductionTypes", "ExternalProductionTypeID=" + oRsComponentPos["ExternalProduction"].lValue.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset oExtProdType = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponentPosExternalProductionTypes", "ExternalProductionTypeID=" + oRsComponentPos["ExternalProduction"].lValue.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // The new description is the incoming product's Matchcode, plus " - " and the variant
             // description when a variant is set.
-            sDesc = DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdProducts", "ProductID=" + lProductID_In.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            sDesc = DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdProducts", "ProductID=" + lProductID_In.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (lVariantID_In != 0)
-                sDesc += " - " + DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" + lVariantID_In.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-            sBaseUnit = DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts", "ProductID=" + lProductID_In.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                sDesc += " - " + DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" + lVariantID_In.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            sBaseUnit = DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts", "ProductID=" + lProductID_In.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The position unit falls back to the base unit when the product has no production
             // unit.
-            sComponentPosUnit = DataMethods.gsGetDBValue(oClientInfo, "ProductionUnit", "tdProducts", "ProductID=" + lProductID_In.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            sComponentPosUnit = DataMethods.gsGetDBValue(oClientInfo, "ProductionUnit", "tdProducts", "ProductID=" + lProductID_In.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (string.IsNullOrEmpty(sComponentPosUnit))
                 sComponentPosUnit = sBaseUnit;
 
@@ -546,16 +546,16 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             {
                 // As a sub-assembly, the position is fixed to the incoming product's released
                 // version (Status=1). If no released version exists, the default 0 is written.
-                int lVersionIDNew = DataMethods.glGetDBValue(oClientInfo, "VersionID", "tdComponents", "ProductID=" + lProductID_In.ToString() + " AND VariantID=" + lVariantID_In.ToString() + " AND Status=1", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                int lVersionIDNew = DataMethods.glGetDBValue(oClientInfo, "VersionID", "tdComponents", "ProductID=" + lProductID_In.ToString() + " AND VariantID=" + lVariantID_In.ToString() + " AND Status=1", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // The replacement type keeps the old type's external, information and stock-return
                 // flags, but under the new position kind. An IsExternalProduction of -2 is looked
                 // up as -1. If no type matches, 0 is written.
-                int lNewExternalProductionType = DataMethods.glGetDBValue(oClientInfo, "ExternalProductionTypeID", "tdComponentPosExternalProductionTypes", "ComponentPosTypeID=1 AND IsExternalProduction=" + BasicFunctions.IIf(oExtProdType["IsExternalProduction"].lValue == -2 , -1, oExtProdType["IsExternalProduction"].lValue).ToString() + " AND IsInformation=" + oExtProdType["IsInformation"].lValue.ToString() + " AND IsStockReturn=" + oExtProdType["IsStockReturn"].lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                int lNewExternalProductionType = DataMethods.glGetDBValue(oClientInfo, "ExternalProductionTypeID", "tdComponentPosExternalProductionTypes", "ComponentPosTypeID=1 AND IsExternalProduction=" + BasicFunctions.IIf(oExtProdType["IsExternalProduction"].lValue == -2 , -1, oExtProdType["IsExternalProduction"].lValue).ToString() + " AND IsInformation=" + oExtProdType["IsInformation"].lValue.ToString() + " AND IsStockReturn=" + oExtProdType["IsStockReturn"].lValue.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sSet = sSet + ",ComponentPosTypeID=1,ReferenceIsFixed=-1,ReferenceKeyVersionID=" + lVersionIDNew.ToString() + ",ExternalProduction=" + lNewExternalProductionType.ToString();
             }
             else
             {
-                int lNewExternalProductionType = DataMethods.glGetDBValue(oClientInfo, "ExternalProductionTypeID", "tdComponentPosExternalProductionTypes", "ComponentPosTypeID=2 AND IsExternalProduction=" + BasicFunctions.IIf(oExtProdType["IsExternalProduction"].lValue == -2, -1, oExtProdType["IsExternalProduction"].lValue).ToString() + " AND IsInformation=" + oExtProdType["IsInformation"].lValue.ToString() + " AND IsStockReturn=" + oExtProdType["IsStockReturn"].lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                int lNewExternalProductionType = DataMethods.glGetDBValue(oClientInfo, "ExternalProductionTypeID", "tdComponentPosExternalProductionTypes", "ComponentPosTypeID=2 AND IsExternalProduction=" + BasicFunctions.IIf(oExtProdType["IsExternalProduction"].lValue == -2, -1, oExtProdType["IsExternalProduction"].lValue).ToString() + " AND IsInformation=" + oExtProdType["IsInformation"].lValue.ToString() + " AND IsStockReturn=" + oExtProdType["IsStockReturn"].lValue.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // As a plain material, the position points to no version and is not fixed.
                 sSet = sSet + ",ComponentPosTypeID=2,ReferenceIsFixed=0,ReferenceKeyVersionID=0,ExternalProduction=" + lNewExternalProductionType.ToString();
             }
@@ -584,11 +584,11 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
         /// </summary>
         private bool mbRefreshComponent(ClientInfo oClientInfo, int lComponentID, ref bool bChanged)
         {
-            Recordset oRsComponent = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponents", "ComponentID=" + lComponentID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset oRsComponent = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponents", "ComponentID=" + lComponentID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (oRsComponent.EOF)
                 return false;
 
-            Recordset oRsComponentsPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponentPos", "ComponentPosTypeID=1 AND ReferenceKeyID=" + oRsComponent["ProductID"].lValue.ToString() + " AND ReferenceKeyVariantID=" + oRsComponent["VariantID"].lValue.ToString() + " AND ReferenceIsFixed>=0", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset oRsComponentsPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponentPos", "ComponentPosTypeID=1 AND ReferenceKeyID=" + oRsComponent["ProductID"].lValue.ToString() + " AND ReferenceKeyVariantID=" + oRsComponent["VariantID"].lValue.ToString() + " AND ReferenceIsFixed>=0", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oRsComponentsPos.EOF)
             {
                 // The old structure must be removed before copying, or the position would hold
@@ -618,9 +618,9 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
         /// </summary>
         private bool mbUpdateDescritpionInBaseData(ClientInfo oClientInfo, int lComponentID, ref bool bChanged)
         {
-            string sMatchCode = DataMethods.gsGetDBValue(oClientInfo, "p.Matchcode", "tdProducts p INNER JOIN tdComponents c ON p.ProductID=c.ProductID", "c.ComponentID=" + lComponentID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-            string sProductVariant = DataMethods.gsGetDBValue(oClientInfo, "pv.VariantDesc", "tdProductVariants pv INNER JOIN tdComponents c ON pv.VariantID=c.VariantID", "c.ComponentID=" + lComponentID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-            string sDesc = DataMethods.gsGetDBValue(oClientInfo, "DescriptionText", "tdComponents", "ComponentID=" + lComponentID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            string sMatchCode = DataMethods.gsGetDBValue(oClientInfo, "p.Matchcode", "tdProducts p INNER JOIN tdComponents c ON p.ProductID=c.ProductID", "c.ComponentID=" + lComponentID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            string sProductVariant = DataMethods.gsGetDBValue(oClientInfo, "pv.VariantDesc", "tdProductVariants pv INNER JOIN tdComponents c ON pv.VariantID=c.VariantID", "c.ComponentID=" + lComponentID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            string sDesc = DataMethods.gsGetDBValue(oClientInfo, "DescriptionText", "tdComponents", "ComponentID=" + lComponentID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             string sDescNew;
             if (string.IsNullOrEmpty(sProductVariant))
                 sDescNew = sMatchCode;
@@ -632,7 +632,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
                 DataMethods2.glDBUpdate(oClientInfo, "tdComponents", "DescriptionText=" + sDescNew.gs2Sql(), "ComponentID=" + lComponentID.ToString());
                 bChanged = true;
             }
-            Recordset oRsComponentPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponentPos", "ComponentID=" + lComponentID.ToString(), "", "PosIndex ASC", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset oRsComponentPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponentPos", "ComponentID=" + lComponentID.ToString(), "", "PosIndex ASC", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oRsComponentPos.EOF)
             {
                 // Description source depends on the position kind. Kind 2 uses Name1 plus "-" and
@@ -641,22 +641,22 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
                 // set.
                 if (oRsComponentPos["ComponentPosTypeID"].lValue == 2)
                 {
-                    sDesc = DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=" + oRsComponentPos["ReferenceKeyID"].lValue.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    sDesc = DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=" + oRsComponentPos["ReferenceKeyID"].lValue.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (oRsComponentPos["ReferenceKeyVariantID"].lValue > 0)
                     {
-                        sDesc = sDesc + "-" + DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" + oRsComponentPos["ReferenceKeyVariantID"].lValue.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        sDesc = sDesc + "-" + DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "VariantID=" + oRsComponentPos["ReferenceKeyVariantID"].lValue.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
                 }
                 else if (oRsComponentPos["ComponentPosTypeID"].lValue == 1)
                 {
-                    sDesc = DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdProducts", "ProductID=" + oRsComponentPos["ReferenceKeyID"].lValue.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    sDesc = DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdProducts", "ProductID=" + oRsComponentPos["ReferenceKeyID"].lValue.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 else
                 {
                     if (oRsComponentPos["ReferenceKeyID"].lValue != 0)
                     {
-                        string sEntityName = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tdComponentPosTypes", "ComponentPosTypeID=" + oRsComponentPos["ComponentPosTypeID"].lValue.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-                        sDesc = Entities.gsGetEntityDesc(oClientInfo, sEntityName, oRsComponentPos["ReferenceKeyID"].lValue, wfEnumEntityDescType.edtFullName);
+                        string sEntityName = DataMethods.gsGetDBValue(oClientInfo, "EntityName", "tdComponentPosTypes", "ComponentPosTypeID=" + oRsComponentPos["ComponentPosTypeID"].lValue.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        sDesc = Entities.gsGetEntityDesc(oClientInfo, sEntityName, oRsComponentPos["ReferenceKeyID"].lValue, wfEnumEntityDescType.wfEnumEntityDescDefault);
                     }
                 }
                 // An empty description is never written, so a position whose source yields nothing
@@ -680,7 +680,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
         /// </summary>
         private bool mbUpdatePPSOrderFromComponent(ClientInfo oClientInfo, int lComponentID, int lSalesOrderID, int lProjectID, ref bool bChanged)
         {
-            Recordset oRsComponents = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponents", "ComponentID=" + lComponentID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset oRsComponents = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponents", "ComponentID=" + lComponentID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             string sWhere = "ProductID=" + oRsComponents["ProductID"].lValue.ToString();
             sWhere = DataTools.gsClauseAnd(sWhere, "VariantID=" + oRsComponents["VariantID"].lValue.ToString());
             sWhere = DataTools.gsClauseAnd(sWhere, "EXISTS(SELECT * FROM tdPPSOrderStates pos WHERE pos.PPSOrderID=tdPPSOrders.PPSOrderID AND State2=0) AND IsClosed=0");
@@ -691,7 +691,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             if (lProjectID > 0)
                 sWhere = DataTools.gsClauseAnd(sWhere, "ProjectID=" + lProjectID.ToString());
 
-            Recordset oRsPPSOrder = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPPSOrders", sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset oRsPPSOrder = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPPSOrders", sWhere, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             while (!oRsPPSOrder.EOF)
             {
                 // Orders whose sub-orders are already in progress or closed are skipped without
@@ -707,7 +707,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
                 if (!PPSOrderStateFunctions.gbReSetOrderState(oClientInfo, oRsPPSOrder["PPSOrderID"].lValue, 1))
                 {
                     string sErr = Dictionary.gsTranslate(oClientInfo, "Auftragsstatus für Auftrag $1 konnte nicht zurückgesetzt werden.");
-                    sErr = StringFunctions.Replace(sErr, "$1", DataMethods.gsGetDBValue(oClientInfo, "PPSOrderNumber", "tdPPSOrders", "PPSOrderID=" + oRsPPSOrder["PPSOrderID"].lValue.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData));
+                    sErr = StringFunctions.Replace(sErr, "$1", DataMethods.gsGetDBValue(oClientInfo, "PPSOrderNumber", "tdPPSOrders", "PPSOrderID=" + oRsPPSOrder["PPSOrderID"].lValue.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
                     oClientInfo.oErrors.bAdd(sErr);
                     return false;
                 }
@@ -757,8 +757,8 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
         private bool mbUpdateDescriptionInPPSOrders(ClientInfo oClientInfo, int lComponentID, int lSalesOrderID, int lProjectID, ref bool bChanged)
         {
             int iCount = 0;
-            Recordset oRsComponents = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponents", "ComponentID=" + lComponentID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-            Recordset oRsComponentPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponentPos", "ComponentID=" + lComponentID.ToString(), "", "PosIndex,ComponentPosID ASC", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset oRsComponents = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponents", "ComponentID=" + lComponentID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset oRsComponentPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdComponentPos", "ComponentID=" + lComponentID.ToString(), "", "PosIndex,ComponentPosID ASC", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             string sWhere = "ComponentID=" + lComponentID.ToString();
             sWhere = DataTools.gsClauseAnd(sWhere, "EXISTS(SELECT * FROM tdPPSOrderStates pos WHERE pos.PPSOrderID=tdPPSOrders.PPSOrderID AND State2=0)");
             sWhere = DataTools.gsClauseAnd(sWhere, "DescriptionText<>" + oRsComponents["DescriptionText"].sValue.gs2Sql());
@@ -797,7 +797,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
         /// </summary>
         private void mDeletePPSOrderPositions(ClientInfo oClientInfo, int lPPSOrderID)
         {
-            Recordset oRsPosToDelete = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPPSOrderPositions", "PPSOrderID=" + lPPSOrderID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset oRsPosToDelete = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPPSOrderPositions", "PPSOrderID=" + lPPSOrderID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!oRsPosToDelete.EOF)
             {
@@ -822,17 +822,17 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
         /// </summary>
         private bool mbPPSOrderRefreshPossible(ClientInfo oClientInfo, int lPPSOrderID)
         {
-            Recordset oRsPosCheck = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "PPSSubOrderID", "tdPPSOrderPositions", "PPSOrderID=@PPSOrderID AND ISNULL(PPSSubOrderID,0)>0", new QueryParams("PPSOrderID", lPPSOrderID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset oRsPosCheck = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "PPSSubOrderID", "tdPPSOrderPositions", "PPSOrderID=@PPSOrderID AND ISNULL(PPSSubOrderID,0)>0", new QueryParams("PPSOrderID", lPPSOrderID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!oRsPosCheck.EOF)
             {
                 // A sub-order without a state row reads as 0, so it does not block the refresh.
-                decimal cState2 = DataMethods.gcGetDBValuePQ(oClientInfo, "State2", "tdPPSOrderStates", "PPSOrderID=@PPSOrderID", new QueryParams("PPSOrderID", oRsPosCheck[0].lValue), 0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                decimal cState2 = DataMethods.gcGetDBValuePQ(oClientInfo, "State2", "tdPPSOrderStates", "PPSOrderID=@PPSOrderID", new QueryParams("PPSOrderID", oRsPosCheck[0].lValue), 0m, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (cState2 != 0)
                 {
                     return false;
                 }
-                if (DataMethods.gbGetDBValuePQ(oClientInfo, "IsClosed", "tdPPSOrders", "PPSOrderID=@PPSOrderID", new QueryParams("PPSOrderID", oRsPosCheck[0].lValue), false, PublicEnums.wfEnumDataSources.wfDataSourceData))
+                if (DataMethods.gbGetDBValuePQ(oClientInfo, "IsClosed", "tdPPSOrders", "PPSOrderID=@PPSOrderID", new QueryParams("PPSOrderID", oRsPosCheck[0].lValue), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     return false;
                 }

@@ -3,12 +3,8 @@ using System.Collections.Generic;
 using System.Linq;
 using dorrador.Sys;
 using dorrador.Sys.Data;
-using dorrador.Sys.Forms;
 using dorrador.Sys.Xml;
-using dorrador.Sys.Interfaces;
-using dorrador.Sys.Base;
 using dorrador.Sys.Main;
-using dorrador.Sys.SysControls;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Stock.StockVariants;
 using dorrador.BusinessTasks.Stock.StockMain;
@@ -148,7 +144,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 
 			// A local lock with key "*" allows only one batch creation at a time. It is released
 			// in bCloseServerProcess, or here when the insert fails.
-			if (!SysLocks.gbSetSysLock(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumSysLockTypes.flsLocal, PROCESSLOCKNAME, "*", ref sError))
+			if (!SysLocks.gbSetSysLock(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumSysLockTypes.wfSysLockTypeExclusive, PROCESSLOCKNAME, "*", ref sError))
 			{
 				oClientInfo.oErrors.bAdd(sError);
 				return false;

@@ -45,7 +45,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             // The filters combine with AND, and a zero or missing ID adds no filter. With no
             // filters set, every resource is taken.
             if (lResourceCatalogID > 0) { sClause = sClause.gsClauseAnd("EXISTS(SELECT * FROM tdResourceCatalogResources rcr WHERE rcr.ResourceID=tdResources.ResourceID AND rcr.ResourceCatalogID=" + lResourceCatalogID.ToString() + ")"); }
-            frsResources = oClientInfo.gfrsGetFastRecordset("ResourceID", "tdResources", sClause, "", "ResourceID", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            frsResources = DataMethods.gfrsGetFastRecordset(oClientInfo, "ResourceID", "tdResources", sClause, "", "ResourceID", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // One item per resource per day, inclusive of both ends. If dtDateFrom is after
             // dtDateTo, or no resource matches, the list is empty.
@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             // Passing dtDate and the next midnight makes the overlap filters below select every
             // row that touches the day in any way.
             oQueryParams.AddParam("EndDate", dtDate.AddDays(1));
-            rs = oClientInfo.grsGetDBRecordsetPQ("*", "tdStatResourceWorkloads", "ResourceID=@ResourceID AND Date=@Date", oQueryParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            rs = oClientInfo.grsGetDBRecordsetPQ("*", "tdStatResourceWorkloads", "ResourceID=@ResourceID AND Date=@Date", oQueryParams, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Existing rows for past days are kept unless the client value
             // StatCreateResourceWorkload_Override is set. Today and future days are always
             // recalculated.
@@ -226,7 +226,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 
     public class ServerProcessRefreshConfirmedTimes : IServerProcess
     {
-        public bool bCloseBatch(ClientInfo oClientInfo, string sParams, DynamicObject oParams)
+        public bool bCloseBatch(ClientInfo oClientInfo, string sParams, DynamicObject oProcessParams)
         {
             return true;
         }
@@ -260,7 +260,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             return true;
         }
 
-        public bool bOpenBatch(ClientInfo oClientInfo, string sParams, DynamicObject oParams)
+        public bool bOpenBatch(ClientInfo oClientInfo, string sParams, DynamicObject oProcessParams)
         {
             return true;
         }
@@ -276,7 +276,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             return true;
         }
 
-        public bool bProcessItem(ClientInfo oClientInfo, string sParams, DynamicObject oParams, string sItemID)
+        public bool bProcessItem(ClientInfo oClientInfo, string sParams, DynamicObject oProcessParams, string sItemID)
         {
             FastRecordset frs;
             int lEntryID;
@@ -312,7 +312,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
                 
                 // The sum is used as a number of seconds. For example, 5400 sets AllocTo 1.5 hours
                 // after AllocFrom. An empty sum yields no time entries at all.
-                cTimeValue = oClientInfo.gcGetDBValuePQ("SUM(BaseTimeValue)", "tdPPSJournalTimes", "PPSOrderPosTimeID=@PPSOrderPosTimeID", oParams);
+                cTimeValue = DataMethods.gcGetDBValuePQ(oClientInfo, "SUM(BaseTimeValue)", "tdPPSJournalTimes", "PPSOrderPosTimeID=@PPSOrderPosTimeID", oParams);
 
                 int lResourceIDFromPreconfirmTime = oClientInfo.glGetDBValuePQ(
                     "ResourceID", 

@@ -36,6 +36,57 @@ namespace dorrador.BusinessTasks.Manufacturing.ProductionProposals
                 " VALUES(@ProposalID,@ProductID,@VariantID,@Quantity,@ProposalText,@UserName,@CreationDate)", PQParams) == 0) return 0;
             return lProposalID;
         }
+
+        /// <summary>
+        /// Der Vorschlag mit den Einstellungen der Komponentenposition (tdProductionProposalPositions);
+        /// ohne Vorschlag (ID 0) eine Zeile mit den Vorgaben: Unterauftraege anlegen, kein Zusatzausschuss.
+        /// </summary>
+        public static Recordset grsGetProposal(ClientInfo oClientInfo, int lProposalID, int lComponentPosID, int lProposalPosID = 0)
+        {
+            QueryParams PQParams = new QueryParams();
+            if (lProposalID == 0)
+                return DataMethods.grsGetDBRecordsetDirectPQ(oClientInfo, "SELECT 0 AS ProposalID, 0 AS CalcScrapQuantity, 0 AS AddScrapQuantity, -1 AS CreateProductionOrder", PQParams);
+            PQParams.AddParam("ProposalID", lProposalID);
+            PQParams.AddParam("ComponentPosID", lComponentPosID);
+            PQParams.AddParam("ProposalPosID", lProposalPosID);
+            return DataMethods.grsGetDBRecordsetPQ(oClientInfo, "p.*, COALESCE(pp.CreateProductionOrder, -1) AS CreateProductionOrder",
+                "tdProductionProposals p LEFT JOIN tdProductionProposalPositions pp ON pp.ProposalID=p.ProposalID AND (pp.ComponentPosID=@ComponentPosID OR pp.ProposalPosID=@ProposalPosID)",
+                "p.ProposalID=@ProposalID", PQParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+        }
+    }
+
+    /// <summary>
+    /// Ein Produktionsvorschlag (tdProductionProposals) und die Mengen, die seine Auftraege in Zustaende gebracht haben
+    /// (tdProductionProposalStates, ReferenceID = Produktionsauftrag).
+    /// </summary>
+    public class ProductionProposal
+    {
+        public DynamicObject oMember = new DynamicObject();
+
+        public bool gbLoad(ClientInfo oClientInfo, int lProposalID)
+        {
+            Recordset rs = Functions.grsGetProposal(oClientInfo, lProposalID, 0);
+            if (rs.EOF) return false;
+            return DynamicObjectTools.gbInit(oMember, rs);
+        }
+
+        public bool gbSetQuantityState(ClientInfo oClientInfo, int lProposalID, int lStateID, decimal cQuantity, ref string sResult, int lReferenceID, int lReferencePosID)
+        {
+            QueryParams PQParams = new QueryParams();
+            PQParams.AddParam("ProposalID", lProposalID);
+            PQParams.AddParam("StateID", lStateID);
+            PQParams.AddParam("Quantity", cQuantity);
+            PQParams.AddParam("ReferenceID", lReferenceID);
+            PQParams.AddParam("ReferencePosID", lReferencePosID);
+            if (DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdProductionProposalStates(ProposalID,StateID,Quantity,ReferenceID,ReferencePosID)" +
+                " VALUES(@ProposalID,@StateID,@Quantity,@ReferenceID,@ReferencePosID)", PQParams) == 0)
+            {
+                sResult = "Error";
+                return false;
+            }
+            sResult = "OK";
+            return true;
+        }
     }
 
     /// <summary>

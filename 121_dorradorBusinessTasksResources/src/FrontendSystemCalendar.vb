@@ -31,6 +31,11 @@ Namespace Global.dorrador.FrontendSystem.Calendar
             Return CInt(Math.Ceiling((lOffset + Date.DaysInMonth(lYear, lMonth)) / 7.0))
         End Function
 
+        ' Weekday number, Monday 1 to Sunday 7 (the week reports count from it).
+        Public Shared Function glGetWeekDay(ByVal dtDate As Date) As Integer
+            Return (CInt(dtDate.DayOfWeek) + 6) Mod 7 + 1
+        End Function
+
         ' The site-wide special day on that day and month (any year), else "".
         Public Shared Function gsGetHighDay(ByVal oClientInfo As ClientInfo, ByVal dtDate As Date) As String
             Dim oParams As New QueryParams()
@@ -78,6 +83,13 @@ Namespace Global.dorrador.FrontendSystem.Calendar
         Public Function bIsHighDay(ByVal oClientInfo As ClientInfo) As Boolean
             Return sHighDay(oClientInfo) <> ""
         End Function
+
+        ' Short day caption (weekday and day) as the report columns show it.
+        Public ReadOnly Property sDayDesc(ByVal oClientInfo As ClientInfo) As String
+            Get
+                Return DataFunctions.gsGetDayDesc(oClientInfo, 0, True, moDate)
+            End Get
+        End Property
 
         ' Background colour of the day cell: special days and (in mode "Weekend") weekends stand out.
         Public Function sDayColor(ByVal oClientInfo As ClientInfo, Optional ByVal bSelected As Boolean = False, Optional ByVal lTimeModelID As Integer = -1) As String

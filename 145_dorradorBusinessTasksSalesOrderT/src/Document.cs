@@ -11,6 +11,8 @@ using dorrador.Sys.FileObjects;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Purchase.Orders;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
+using Extensions = dorrador.Sys.Data.Extensions;
 namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 {
 	/// <summary>
@@ -2020,14 +2022,14 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 					if(lPosType == 2 || lPosType == 1)
 						{
 						blCreateDiscountPos = true;
-						DateTime dtDeliveryDate = oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeDelivery.DeliveryNoteReferencedDocument.GetIssueDateTime();
-						if(dtDeliveryDate == DateTime.MinValue)
+						DateTime dtPosDeliveryDate = oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeDelivery.DeliveryNoteReferencedDocument.GetIssueDateTime();
+						if(dtPosDeliveryDate == DateTime.MinValue)
 							{
 							if(oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeDelivery.ActualDeliverySupplyChainEvent.Count > 0)
-								dtDeliveryDate = oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeDelivery.ActualDeliverySupplyChainEvent[0].Item.dtGetDate();
+								dtPosDeliveryDate = oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeDelivery.ActualDeliverySupplyChainEvent[0].Item.dtGetDate();
 							}
-						if(dtDeliveryDate > DateTime.MinValue)
-							oPos.oMember.set_Prop("DeliveryDate", dtDeliveryDate);
+						if(dtPosDeliveryDate > DateTime.MinValue)
+							oPos.oMember.set_Prop("DeliveryDate", dtPosDeliveryDate);
 						oArtikelSum += cActualAmount;
 						}
 					foreach(TradePriceType oGrossPriceProductTradePrice in oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeAgreement.GrossPriceProductTradePrice)
@@ -2446,7 +2448,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 			oHeaderProperties.set_Prop("UserInitials", sUser);
 			String sAdditionalInsertFieldnames = "";
 			String sAdditionalInsertValues = "";
-			String sInsertExpression = DynamicObjectTools.gsBuildInsertExpression(oClientInfo, oHeaderProperties, "tdZUGFeRDTempAccountingImport", sAdditionalInsertFieldnames, sAdditionalInsertValues);
+			String sInsertExpression = DynamicObjectTools.gsBuildInsertExpression(oClientInfo, oHeaderProperties, "tdZUGFeRDTempAccountingImport");
 			DataMethods2.glDBExecute(oClientInfo, sInsertExpression);
 			foreach(SupplyChainTradeLineItemType oSupplyChainTradeLineItem in this.CrossIndustryDocumentType.SpecifiedSupplyChainTradeTransaction.IncludedSupplyChainTradeLineItem)
 				{
@@ -2471,7 +2473,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 						{
 						oPositionProperties.set_Prop("TempAccountingImportPosID", RecordID.glGetNextRecordID(oClientInfo, "tdZUGFeRDTempAccountingImportPos"));
 						oPositionProperties.set_Prop("TempAccountingImportID", oTempAccountingImportID);
-						sInsertExpression = DynamicObjectTools.gsBuildInsertExpression(oClientInfo, oPositionProperties, "tdZUGFeRDTempAccountingImportPos", sAdditionalInsertFieldnames, sAdditionalInsertValues);
+						sInsertExpression = DynamicObjectTools.gsBuildInsertExpression(oClientInfo, oPositionProperties, "tdZUGFeRDTempAccountingImportPos");
 						DataMethods2.glDBExecute(oClientInfo, sInsertExpression);
 						}
 					}

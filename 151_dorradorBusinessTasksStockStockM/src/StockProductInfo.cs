@@ -419,7 +419,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
 
             // If an event handler handles the call, its "Stock" property is returned as is,
             // defaulting to 0. No product-type check and no unit conversion is done on that path.
-            if (SysEvents.gbRaiseBeforeEventObject(oClientInfo, "StockMainStockProductInfo", "GetProductStock", "", oParam))
+            if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, "StockMainStockProductInfo", "GetProductStock", "", oParam))
                 return oParam.get_cProp("Stock", 0);
 
             cStock = 0;

@@ -28,6 +28,7 @@ namespace dorrador.Sys.Tools
         public static bool gbDate(this string sValue) => DataTypeFunctions.gbDate(sValue);
         public static System.DateTime gdtCDate(this object vntValue) => DataTypeFunctions.gdtCDate(vntValue);
         public static string gsDate2Sql(this object vntDate) => DataTools.gsDate2Sql(vntDate);
+        public static string gsDateTime2Sql(this object vntDateTime) => DataTools.gsDateTime2Sql(vntDateTime);
         public static bool IsNumeric(this string sValue) => DataTypeFunctions.IsNumeric(sValue);
         public static bool IsDBNull(this object vntValue) => System.Convert.IsDBNull(vntValue);
         // DynamicObject.cProp is the default member, an indexer to C#: the callers' get_cProp form.

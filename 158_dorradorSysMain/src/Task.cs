@@ -23,10 +23,12 @@ namespace dorrador.BusinessTasks.Base.General
     }
 
     /// <summary>
-    /// tsTasks.TaskType: 2 for a task the program creates (a message with a command to open).
+    /// tsTasks.TaskType: 2 for a task the program creates (a message with a command to open),
+    /// 0 for a plain task that opens itself (no command).
     /// </summary>
     public enum enumTaskType
     {
+        AbsenceNotification = 0,
         Automatic = 2
     }
 

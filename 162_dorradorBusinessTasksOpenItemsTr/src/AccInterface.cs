@@ -9,6 +9,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.FileObjects;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 {
@@ -517,10 +518,10 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					}
 					if (oSalesOrder.Payments.lCount() > 0)
 					{
-						dateField = oSalesOrder.Payments.get_oItem(0).oMember.get_dtProp("ValutaDate", new DateTime(0L));
+						dateField = oSalesOrder.Payments[0].oMember.get_dtProp("ValutaDate", new DateTime(0L));
 						// The due date is the value date of the first payment plus its payment
 						// target in days.
-						dtDueDate = DataTypeFunctions.DateAdd("d", (double)oSalesOrder.Payments.get_oItem(0).oMember.get_lProp("PaymentTarget", 0), dateField);
+						dtDueDate = DataTypeFunctions.DateAdd("d", (double)oSalesOrder.Payments[0].oMember.get_lProp("PaymentTarget", 0), dateField);
 						oPos.sDueDate = msFormatDate(dtDueDate, oTransfer.sAsciiDateFormat);
 					}
 
@@ -528,7 +529,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					{
 						if (oSalesOrder.Payments.lCount() > 0)
 						{
-							BusinessTasks.Sales.Orders.SalesOrderPayment oPayment = oSalesOrder.Payments.get_oItem(0);
+							BusinessTasks.Sales.Orders.SalesOrderPayment oPayment = oSalesOrder.Payments[0];
 							string PaymentConditionCode = oPayment.oMember.get_sProp("PaymentCondition", "");
 							PaymentConditionCode = DataMethods.gsGetDBValue(oClientInfo, "ISNULL(ConditionShortDesc,ConditionDesc)", "tdPaymentConditions", "ConditionID=" + DataTypeFunctions.glCInt(PaymentConditionCode), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 							oPos.sPaymentCondition = PaymentConditionCode;
@@ -587,15 +588,15 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					}
 					if (oSalesOrder.Payments.lCount() > 0)
 					{
-						dateField = oSalesOrder.Payments.get_oItem(0).oMember.get_dtProp("ValutaDate", new DateTime(0L));
-						dtDueDate = DataTypeFunctions.DateAdd("d", (double)oSalesOrder.Payments.get_oItem(0).oMember.get_lProp("PaymentTarget", 0), dateField);
+						dateField = oSalesOrder.Payments[0].oMember.get_dtProp("ValutaDate", new DateTime(0L));
+						dtDueDate = DataTypeFunctions.DateAdd("d", (double)oSalesOrder.Payments[0].oMember.get_lProp("PaymentTarget", 0), dateField);
 						oPos.sDueDate = msFormatDate(dtDueDate, oTransfer.sAsciiDateFormat);
 					}
 					if (oTransfer.bAddPaymentCond)
 					{
 						if (oSalesOrder.Payments.lCount() > 0)
 						{
-							BusinessTasks.Sales.Orders.SalesOrderPayment oPayment = oSalesOrder.Payments.get_oItem(0);
+							BusinessTasks.Sales.Orders.SalesOrderPayment oPayment = oSalesOrder.Payments[0];
 							string PaymentConditionCode = oPayment.oMember.get_sProp("PaymentCondition", "");
 							PaymentConditionCode = DataMethods.gsGetDBValue(oClientInfo, "ISNULL(ConditionShortDesc,ConditionDesc)", "tdPaymentConditions", "ConditionID=" + DataTypeFunctions.glCInt(PaymentConditionCode), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 							oPos.sPaymentCondition = PaymentConditionCode;
@@ -762,8 +763,8 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					}
 					if (oPurchaseOrder.Payments.lCount() > 0)
 					{
-						dateField = oPurchaseOrder.Payments.get_oItem(0).oMember.get_dtProp("ValutaDate", new DateTime(0L));
-						oPos.sDueDate = msFormatDate(DataTypeFunctions.DateAdd("d", (double)oPurchaseOrder.Payments.get_oItem(0).oMember.get_lProp("PaymentTarget", 0), dateField), oTransfer.sAsciiDateFormat);
+						dateField = ((PurchaseOrderPayment)oPurchaseOrder.Payments[0]).oMember.get_dtProp("ValutaDate", new DateTime(0L));
+						oPos.sDueDate = msFormatDate(DataTypeFunctions.DateAdd("d", (double)((PurchaseOrderPayment)oPurchaseOrder.Payments[0]).oMember.get_lProp("PaymentTarget", 0), dateField), oTransfer.sAsciiDateFormat);
 					}
 					colPos.Add(oPos, "", -1, -1);
 				}
@@ -848,7 +849,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			{
 				try
 				{
-					oFolder.Delete(true);
+					oFolder.Delete();
 				}
 				catch
 				{
@@ -968,7 +969,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			}
 
 			// Komplette Ausgabepfad rekursiv löschen
-			oFolder.Delete(true);
+			oFolder.Delete();
 			return true;
 		}
 

@@ -1,12 +1,7 @@
 using dorrador.Sys.FileObjects;
-using dorrador.Sys.Setting;
-using dorrador.Sys.CommonTools;
-using dorrador.Sys.SysDal;
 using dorrador.Sys;
-using dorrador.BusinessTasks.SysData;
 using dorrador.BusinessTasks.OpenItems.TransferAccounting;
 using System.Windows.Forms;
-using dorrador.Sys.CommonControls;
 
 namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 {

@@ -216,7 +216,7 @@ namespace SqlServer
                     case 'o': Add(sb, n.S == "+" && (L[Math.Max(i - 1, 0)].K == 's' || nx?.K == 's') ? "||" : n.S); break;
                     case 'w':
                         string u = n.S.ToUpperInvariant();
-                        Add(sb, u == "@@IDENTITY" ? "LASTVAL()" : u == "CURRENT_TIMESTAMP" ? "LOCALTIMESTAMP" : u == "LIKE" ? "ILIKE" : n.S);
+                        Add(sb, u == "@@IDENTITY" ? "LASTVAL()" : u == "CURRENT_TIMESTAMP" ? "LOCALTIMESTAMP" : u == "LIKE" ? "ILIKE" : u == "BINARY" ? "\"binary\"" : n.S);   // a column Binary: reserved in PostgreSQL
                         break;
                     default: Add(sb, n.S); break;
                 }

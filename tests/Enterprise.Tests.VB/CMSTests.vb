@@ -136,7 +136,7 @@ Public Class CMSTests
         Try
             Assert.True(ASPCMSFunctions.gbCheckPermission(oInfo, 1))
             Assert.False(ASPCMSFunctions.gbCheckPermission(oInfo, 424242))
-            oInfo.oCMSInfos.Prop("Login_PermissionGroups") = "Kunden"
+            oInfo.oCMSInfos.Prop("AccountPermissionGroups") = "Kunden"
             Assert.True(ASPCMSFunctions.gbCheckPermission(oInfo, 424242))
         Finally
             DataMethods2.glDBExecutePQ(oInfo.oClientInfo, "DELETE FROM tdCMSUserRights WHERE ObjectID=@ID", oParams)

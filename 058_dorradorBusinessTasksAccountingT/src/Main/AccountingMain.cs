@@ -45,6 +45,7 @@ namespace dorrador.BusinessTasks.Accounting.Main
 			return true;
 		}
 		public int lCount() { return moItems.Count; }
+		[System.Runtime.CompilerServices.IndexerName("oItem")]
 		public T this[int lIndex] { get { return moItems[lIndex]; } }
 		public void Clear() { moItems.Clear(); }
 		/// <summary>The split with that SplitPosID, null when there is none.</summary>
@@ -212,6 +213,9 @@ namespace dorrador.BusinessTasks.Accounting.Main
 		public SessionPosItems<SessionPosSplit> oSplits = new SessionPosItems<SessionPosSplit>();
 		public SessionPosItems<SessionPosCostAcc> oCostAccs = new SessionPosItems<SessionPosCostAcc>();
 		public SessionPosItems<SessionPosOpenItem> oOpenItems = new SessionPosItems<SessionPosOpenItem>();
+		/// <summary>The splits carry the debit (credit) side: the position itself names no account there.</summary>
+		public bool bDebitSplit { get { return oSplits.lCount() > 0 && oMember.get_lProp("DebitAccount", 0) == 0; } }
+		public bool bCreditSplit { get { return oSplits.lCount() > 0 && oMember.get_lProp("CreditAccount", 0) == 0; } }
 
 		public bool bInit()
 		{

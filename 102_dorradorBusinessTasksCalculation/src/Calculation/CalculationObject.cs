@@ -1,5 +1,3 @@
-using dorrador.Sys.Common;
-using dorrador.Sys.Common.Authorization;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;

@@ -1,13 +1,8 @@
 using System;
-using dorrador.Sys.Common;
-using dorrador.Sys.Common.Authorization;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
-using dorrador.Sys.UI.Controls.Base;
-using dorrador.Sys.UI.Tools;
 using dorrador.BusinessTasks.Manufacturing.ProductionOrders;
-using dorrador.Sys.Settings;
 
 namespace dorrador.BusinessTasks.Calculation.Calculation
 {

@@ -1,5 +1,3 @@
-using dorrador.Sys.Common;
-using dorrador.Sys.Common.Authorization;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
@@ -91,7 +89,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
                     sInfo = Entities.gsGetEntityDesc(oClientInfo, "CostTypes", lCostTypeID) + " - " + Entities.gsGetEntityDesc(oClientInfo, msEntity, oObject.sRecordID);
 					// Appends the component number found by the record ID for component position
 					// type 3.
-					sInfo += "(" + DataMethods.gsGetDBValue(oClientInfo, "c.ComponentNumber", "tdComponents c INNER JOIN tdComponentPos cp ON c.ComponentID=cp.ComponentID", "cp.ComponentPosTypeID=3 AND cp.ReferenceKeyID=" + DataTypeFunctions.glCInt(oObject.sRecordID).ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData)+")";
+					sInfo += "(" + DataMethods.gsGetDBValue(oClientInfo, "c.ComponentNumber", "tdComponents c INNER JOIN tdComponentPos cp ON c.ComponentID=cp.ComponentID", "cp.ComponentPosTypeID=3 AND cp.ReferenceKeyID=" + DataTypeFunctions.glCInt(oObject.sRecordID).ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)+")";
 					break;
 				case "Products":
                     sInfo = Entities.gsGetEntityDesc(oClientInfo, "CostTypes", lCostTypeID) + " - " + Entities.gsGetEntityDesc(oClientInfo, msEntity, oObject.sRecordID);
@@ -99,7 +97,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 					// positive number.
 					if(DataTypeFunctions.glCInt(oObject.sEntityReferenceKey) > 0)
 					{
-                        sInfo += "(" + DataMethods.gsGetDBValue(oClientInfo, "c.ComponentNumber", "tdComponents c INNER JOIN tdComponentPos cp ON c.ComponentID=cp.ComponentID", "cp.ComponentPosID=" + DataTypeFunctions.glCInt(oObject.sEntityReferenceKey).ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData) + ")";
+                        sInfo += "(" + DataMethods.gsGetDBValue(oClientInfo, "c.ComponentNumber", "tdComponents c INNER JOIN tdComponentPos cp ON c.ComponentID=cp.ComponentID", "cp.ComponentPosID=" + DataTypeFunctions.glCInt(oObject.sEntityReferenceKey).ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) + ")";
 					}
 					break;
 				default:
@@ -143,19 +141,19 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
                         int lEntitySubType = DataTypeFunctions.glCInt(oObject.sEntitySubType);
                         switch((FunctionsCosts.wfEnumCostRecordType)lEntitySubType)
 						{
-							case FunctionsCosts.wfEnumCostRecordType.relCostRecordMaterial:
+							case FunctionsCosts.wfEnumCostRecordType.wfProduct:
                                 sDescEntityID2 = Dictionary.gsTranslate(oClientInfo, "Artikel");
 								break;
-							case FunctionsCosts.wfEnumCostRecordType.relCostRecordOperationCosts:
+							case FunctionsCosts.wfEnumCostRecordType.wfWorkprocessCost:
                                 sDescEntityID2 = Dictionary.gsTranslate(oClientInfo, "AG Kosten");
 								break;
-							case FunctionsCosts.wfEnumCostRecordType.relCostRecordOperationTimes:
+							case FunctionsCosts.wfEnumCostRecordType.wfWorkprocessTime:
                                 sDescEntityID2 = Dictionary.gsTranslate(oClientInfo, "AG Zeiten");
 								break;
-							case FunctionsCosts.wfEnumCostRecordType.relCostRecordOperationResourceCosts:
+							case FunctionsCosts.wfEnumCostRecordType.wfWorkprocessRessourceCosts:
                                 sDescEntityID2 = Dictionary.gsTranslate(oClientInfo, "AG Res. Kosten");
 								break;
-							case FunctionsCosts.wfEnumCostRecordType.relCostRecordOperationResourceTimes:
+							case FunctionsCosts.wfEnumCostRecordType.wfWorkprocessRessourceTimes:
 								sDescEntityID2 = Dictionary.gsTranslate(oClientInfo, "AG Res. Zeiten");
 								break;
 						} // Switch(lEntitySubType)

@@ -5,7 +5,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Errors;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Sales.Prices;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Calculation.Calculation
 {

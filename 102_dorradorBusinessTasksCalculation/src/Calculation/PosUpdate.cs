@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			XmlDocument xmlPosInfo;
 			DynamicObject oDynObject = new DynamicObject();
 			string sSQL;
-			string sPosType =  DataMethods.gsGetDBValue(oClientInfo, "PosType", "tdCalculationDefinition", "PosID=" + lPosID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+			string sPosType =  DataMethods.gsGetDBValue(oClientInfo, "PosType", "tdCalculationDefinition", "PosID=" + lPosID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			string sCostType; //txtTargetCostType
 			string sShowSinglePrice; //chkShowSinglePrice
 
@@ -88,7 +88,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 
 				DataMethods2.glDBUpdate(oClientInfo, "tdCalculationDefinition", "TargetCostType= " +  DataTypeFunctions.glCInt(sCostType).ToString() + " ,ShowSinglePrice= " + DataTypeFunctions.glCInt(sShowSinglePrice).ToString(), "PosID=" + lPosID.ToString());
 
-				Recordset rstCalculationPosition = DataMethods.grsGetDBRecordset(oClientInfo, "SchemaID,VersionID", "tdCalculationDefinition", "PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				Recordset rstCalculationPosition = DataMethods.grsGetDBRecordset(oClientInfo, "SchemaID,VersionID", "tdCalculationDefinition", "PosID=" + lPosID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				int SchemaID = 0;
 				int VersionID = 0;
 
@@ -150,7 +150,7 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 		/// </summary>
 		public static string gsPosDetailInfo(ClientInfo oClientInfo, int lPosID)
 		{
-			string sPosType = DataMethods.gsGetDBValue(oClientInfo, "PosType", "tdCalculationDefinition", "PosID=" + lPosID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+			string sPosType = DataMethods.gsGetDBValue(oClientInfo, "PosType", "tdCalculationDefinition", "PosID=" + lPosID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			Recordset rstResult;
 			string sError = "";
 			DynamicObject oDynObject = new DynamicObject();
@@ -162,16 +162,16 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 					case "DirectCost":
 						// The right join still returns the definition row when no detail row
 						// exists yet, so a new line loads with empty detail fields.
-						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinitionDetailDirectCost.*,TargetCostType,PriceListPrice,SchemaID,ShowSinglePrice", "tdCalculationDefinitionDetailDirectCost right join tdCalculationDefinition on tdCalculationDefinitionDetailDirectCost.PosID = tdCalculationDefinition.PosID", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinitionDetailDirectCost.*,TargetCostType,PriceListPrice,SchemaID,ShowSinglePrice", "tdCalculationDefinitionDetailDirectCost right join tdCalculationDefinition on tdCalculationDefinitionDetailDirectCost.PosID = tdCalculationDefinition.PosID", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						return DataTools.gsRecord2Xml(rstResult);
 					case "IndirectCost":
-						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinitionDetailIndirectCost.*,TargetCostType,PriceListPrice,SchemaID,VersionID,ShowSinglePrice", "tdCalculationDefinitionDetailIndirectCost  right join tdCalculationDefinition on tdCalculationDefinitionDetailIndirectCost.PosID = tdCalculationDefinition.PosID", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinitionDetailIndirectCost.*,TargetCostType,PriceListPrice,SchemaID,VersionID,ShowSinglePrice", "tdCalculationDefinitionDetailIndirectCost  right join tdCalculationDefinition on tdCalculationDefinitionDetailIndirectCost.PosID = tdCalculationDefinition.PosID", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						return DataTools.gsRecord2Xml(rstResult);
 					case "Sum":
-						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinitionDetailSum.*,TargetCostType,PriceListPrice,SchemaID,ShowSinglePrice", "tdCalculationDefinitionDetailSum  right join tdCalculationDefinition on tdCalculationDefinitionDetailSum.PosID = tdCalculationDefinition.PosID", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "tdCalculationDefinitionDetailSum.*,TargetCostType,PriceListPrice,SchemaID,ShowSinglePrice", "tdCalculationDefinitionDetailSum  right join tdCalculationDefinition on tdCalculationDefinitionDetailSum.PosID = tdCalculationDefinition.PosID", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						return DataTools.gsRecord2Xml(rstResult);
 					case "Group":
-						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "TargetCostType,PriceListPrice,ShowSinglePrice", "tdCalculationDefinition", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+						rstResult = DataMethods.grsGetDBRecordset(oClientInfo, "TargetCostType,PriceListPrice,ShowSinglePrice", "tdCalculationDefinition", "tdCalculationDefinition.PosID=" + lPosID.ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						return DataTools.gsRecord2Xml(rstResult);
 					default:
 						oDynObject.set_Prop("PosID", lPosID);

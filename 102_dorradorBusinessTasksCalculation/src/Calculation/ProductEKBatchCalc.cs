@@ -1,10 +1,8 @@
 using dorrador.Sys.Main;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
-using dorrador.BusinessTasks.Product.Workprocess;
 using System.Collections.Generic;
 using dorrador.Sys.Xml;
-using dorrador.BusinessTasks.Material.ProductionOrders;
 
 
 namespace dorrador.BusinessTasks.Calculation.Calculation

@@ -1,0 +1,35 @@
+Imports Xunit
+Imports dorrador.Sys.Data
+Imports dorrador.FrontendApp.CMS.ASPCMS
+
+' 029 shopping cart: a visitor logged in as customer 9470 puts product 9471 into his cart (site
+' 29) and orders it (site 291): the cart becomes a sales order of the customer.
+Public Class CMSShoppingCartTests
+
+    Private Shared Sub mPost(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ParamArray asFields() As String)
+        oInfo.colFormParameter = New dorrador.Sys.Tools.Collection
+        For i = 0 To asFields.Length - 1 Step 2
+            oInfo.colFormParameter.Add(New ASPCMSParameter(asFields(i), {asFields(i + 1)}), asFields(i))
+        Next
+        ASPCMSMain.gsGetPage(oInfo, lSiteID, 1)
+    End Sub
+
+    <Fact>
+    Public Sub CartIsFilledAndTurnedIntoASalesOrder()
+        Dim oInfo = CMSTests.goCMSInfo()
+        Dim oClientInfo = oInfo.oClientInfo
+        ClientValues.gbClearClientValue(oClientInfo, "Portal_ShoppingCart")
+        oInfo.oCMSInfos.Prop("AccountType") = 1000
+        oInfo.oCMSInfos.Prop("AccountID") = 9470
+        oInfo.oCMSInfos.Prop("Global_CustomerID") = 9470
+        Dim lBefore = DataMethods.glGetDBValue(oClientInfo, "MAX(OrderID)", "tdSalesOrders", "")
+
+        mPost(oInfo, 29, "FormSiteTypeClass17", "29", "cmdShoppingCartAdd", "OK", "txtCartQuantityAdd9471_0", "3")
+        Assert.Equal(1, dorrador.BusinessTasks.CMS.CMSShoppingCart.ShoppingCartFunctions.glGetPositions(oClientInfo))
+
+        mPost(oInfo, 291, "FormSiteTypeClass20", "291", "cmdShoppingCartCreateOrder", "OK")
+        Dim lOrderID = DataMethods.glGetDBValue(oClientInfo, "MAX(OrderID)", "tdSalesOrders", "CustomerID=9470")
+        Assert.True(lOrderID > lBefore, oClientInfo.oErrors.sErrText())
+        Assert.Equal(3D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" & lOrderID & " AND ProductID=9471"))
+    End Sub
+End Class

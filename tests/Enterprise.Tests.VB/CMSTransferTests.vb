@@ -1,0 +1,27 @@
+Imports Xunit
+Imports dorrador.Sys.Data
+Imports dorrador.BusinessTasks.CMS.CMSTransfer
+
+' 033 CMS transfer: site group 331 with its site is exported to the template folder and imported
+' into site group 332; the site comes in under a new ID, the old-to-new IDs mapped.
+Public Class CMSTransferTests
+
+    <Fact>
+    Public Sub SiteGroupIsExportedAndImportedIntoAnotherGroup()
+        Dim oClientInfo = goSession("wf00000000-0000-0000-0000-000000000001")
+        ' The template folder (Template\CMS\...) lies under the application path.
+        oClientInfo.sAppPath = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "CMSTransferTests")
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCMSTransferMapping")
+        ' The target group as the schema seeds it (an import merges the exported group into it).
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSSiteGroups SET SiteGroupDesc='Ziel', SiteGroupTree='1.332.' WHERE SiteGroupID=332")
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCMSSites WHERE SiteDesc='Exportseite' AND SiteID<>331")
+
+        Assert.True(New ExportSiteGroup().bExecute(oClientInfo, 331, "Test331"), oClientInfo.oErrors.sErrText())
+        Assert.True(New ImportSiteGroup().bExecute(oClientInfo, 332, "Test331"), oClientInfo.oErrors.sErrText())
+
+        Dim lNewSiteID = DataMethods.glGetDBValue(oClientInfo, "SiteID", "tdCMSSites", "SiteDesc='Exportseite' AND SiteID<>331")
+        Assert.NotEqual(0, lNewSiteID)
+        Assert.Equal(CStr(lNewSiteID), DataMethods.gsGetDBValue(oClientInfo, "TransferID", "tdCMSTransferMapping", "TableName='tdCMSSites' AND OrigID='331'"))
+        Assert.Equal("332", DataMethods.gsGetDBValue(oClientInfo, "TransferID", "tdCMSTransferMapping", "TableName='tdCMSSiteGroups' AND OrigID='331'"))
+    End Sub
+End Class

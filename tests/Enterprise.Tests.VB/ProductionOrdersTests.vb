@@ -1,0 +1,66 @@
+Imports System.IO
+Imports Xunit
+Imports dorrador.Sys.Data
+Imports dorrador.BusinessTasks.Manufacturing.ProductionOrders
+
+' 038 Manufacturing.ProductionOrders on the database that db/setup.sh prepares (its section in
+' db/schema.sql), from the session a successful login leaves: a production order made from the
+' bill of materials of component 9381 (3 pieces of material 9382 each).
+Public Class ProductionOrdersTests
+
+    Private Const sClientID As String = "wf00000000-0000-0000-0000-000000000001"
+
+    ' The table definitions that the order and position saves read under the application path.
+    Private Shared Function gsAppPath() As String
+        Dim sPath = Path.Combine(Path.GetTempPath(), "ProductionOrdersTests")
+        Dim sDir = Path.Combine(sPath, "ie50", "manufacturing", "basedata", "ProductionOrders")
+        Directory.CreateDirectory(sDir)
+        File.WriteAllText(Path.Combine(sDir, "tableProductionOrderMain.xml"), "<Table><OrderNumber><DBTYPE>0</DBTYPE></OrderNumber>" &
+            "<ComponentID><DBTYPE>1</DBTYPE><REQUIRED>1</REQUIRED></ComponentID><VariantID><DBTYPE>1</DBTYPE></VariantID>" &
+            "<MainProductionOrderID><DBTYPE>1</DBTYPE></MainProductionOrderID><ComponentUnit><DBTYPE>0</DBTYPE></ComponentUnit>" &
+            "<BaseUnit><DBTYPE>0</DBTYPE></BaseUnit><CreationUser><DBTYPE>0</DBTYPE></CreationUser>" &
+            "<DivisionNr><DBTYPE>1</DBTYPE></DivisionNr></Table>")
+        File.WriteAllText(Path.Combine(sDir, "tableProductionOrderPos.xml"), "<Table><PosIndex><DBTYPE>1</DBTYPE></PosIndex>" &
+            "<ComponentPosID><DBTYPE>1</DBTYPE></ComponentPosID><ComponentPosTypeID><DBTYPE>1</DBTYPE></ComponentPosTypeID>" &
+            "<ReferenceKeyID><DBTYPE>1</DBTYPE></ReferenceKeyID><Quantity><DBTYPE>2</DBTYPE></Quantity>" &
+            "<ComponentPosUnit><DBTYPE>0</DBTYPE></ComponentPosUnit><ComponentBaseQuantity><DBTYPE>2</DBTYPE></ComponentBaseQuantity></Table>")
+        Return sPath
+    End Function
+
+    <Fact>
+    Public Sub OrderIsCreatedFromTheBillOfMaterialsWithThePositionStartStates()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = gsAppPath()
+
+        Dim lOrderID = Functions.glCreateProductionOrder(oClientInfo, 0, 9381, 10D)
+        Assert.True(lOrderID > 0, oClientInfo.oErrors.sErrText())
+        Assert.Equal("Stk", DataMethods.gsGetDBValue(oClientInfo, "ComponentUnit", "tdProductionOrders", "ProductionOrderID=" & lOrderID))
+        ' The material position starts with 3 per piece; the head gets its state only once the
+        ' order is finalized.
+        Dim lPosID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderID=" & lOrderID)
+        Assert.Equal(30D, Functions.gcGetProductionOrderOverallStateQuantity(oClientInfo, lOrderID, lPosID))
+        Assert.Equal(9382, DataMethods.glGetDBValue(oClientInfo, "StateID", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lPosID))
+        Assert.Equal(0D, Functions.gcGetProductionOrderOverallStateQuantity(oClientInfo, lOrderID))
+    End Sub
+
+    <Fact>
+    Public Sub StateDeleteIsRefusedWhileAPositionUsesIt()
+        Dim oClientInfo = goSession(sClientID)
+        DataMethods2.glDBDelete(oClientInfo, "tdProductionStates", "StateID=9383")
+        DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderPositionStates", "ProductionOrderPositionStateID=938301")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, IsPosState) VALUES (9383, 'Geprüft', 2, 2, -1)")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductionOrderPositionStates (ProductionOrderPositionStateID, ProductionOrderPosID, StateID, Quantity) VALUES (938301, 0, 9383, 1)")
+        Dim oEvents As New ProductionStateEvents, bError As Boolean, sMsg As String = ""
+
+        oEvents.OnAfter(oClientInfo, "ProductionStates", "Delete", "9383", bError, sMsg)
+        Assert.True(bError)
+        Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdProductionStates", "StateID=9383"))
+
+        DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderPositionStates", "ProductionOrderPositionStateID=938301")
+        bError = False
+        oEvents.OnAfter(oClientInfo, "ProductionStates", "Delete", "9383", bError, sMsg)
+        Assert.False(bError)
+        Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdProductionStates", "StateID=9383"))
+    End Sub
+
+End Class
