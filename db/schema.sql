@@ -2470,6 +2470,7 @@ INSERT INTO tdAddresses (AddressID, Matchcode) VALUES (9342, 'Memo') ON CONFLICT
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('BusinessLink', 'SaveAddressMemo', 1, 1, 3, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.SaveAddressMemo')
 ON CONFLICT DO NOTHING;
+
 -- ---------------------------------------------------------------------------------------------
 -- 103 BusinessTasks.Manufacturing.Components: a bill of materials (tdComponents, one row a
 -- product's version) and its positions; a fixed type-1 position brings in the referenced bill.
@@ -2671,6 +2672,45 @@ INSERT INTO tdCMSSiteTypeCreateProspectFields (SiteTypeID, FieldName, Mandetory,
   (28, 'txtProspectName1', -1, 'Firma'), (28, 'txtProspectEMail', -1, 'E-Mail');
 
 -- ---------------------------------------------------------------------------------------------
+-- 017 BusinessTasks.Base.DataView.DataViews: the computed-field and temp-table handlers of the
+-- data views (DataViewData events of 049 by view name: before fills temp rows and adds fields,
+-- after fills the computed values; EntityHistoryRecords and UserAttributes are named per view by
+-- the customer's own views, so they have no row here). The temp rows they write, and the day view
+-- "CurrentMonth" over them (ViewOrder the day of the month).
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tsDataViewTemp (ClientID varchar(50), TempID integer, TempSubID integer NOT NULL DEFAULT 0,
+  DataViewName varchar(100), ViewOrder integer NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'Balance', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.BalanceResult'),
+  ('DataViewData', 'Balance', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.BalanceResult'),
+  ('DataViewData', 'CurrentMonth', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.CurrentMonth'),
+  ('DataViewData', 'NextSevenDays', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.NextSevenDays'),
+  ('DataViewData', 'PPSOrders', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.PPSOrders'),
+  ('DataViewData', 'Products', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ProductFields'),
+  ('DataViewData', 'Products', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ProductFields'),
+  ('DataViewData', 'ProductStockInfo', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ProductStockInfoFields'),
+  ('DataViewData', 'ProductStockInfo', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ProductStockInfoFields'),
+  ('DataViewData', 'ResourceAllocation', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ResourceAllocationFields'),
+  ('DataViewData', 'ResourceAllocation', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ResourceAllocationFields'),
+  ('DataViewData', 'SalesOpportunities', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.SalesOpportunityFields'),
+  ('DataViewData', 'SalesOpportunities', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.SalesOpportunityFields'),
+  ('DataViewData', 'SalesOrderPosTemp', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.SalesOrderPosTemp'),
+  ('DataViewData', 'SalesOrderPosTemp', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.SalesOrderPosTemp'),
+  ('DataViewData', 'ShoppingCartTaxTemp', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ShoppingCartTaxTemp'),
+  ('DataViewData', 'ShoppingCartTaxTemp', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ShoppingCartTaxTemp'),
+  ('DataViewData', 'ShoppingCartTemp', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ShoppingCartTemp'),
+  ('DataViewData', 'ShoppingCartTemp', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ShoppingCartTemp'),
+  ('DataViewData', 'Tasks', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.TaskFields'),
+  ('DataViewData', 'Tasks', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.TaskFields')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES
+  ('CurrentMonth', 'Aktueller Monat', 'tsDataViewTemp', 'TempID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES
+  ('CurrentMonth', 'TempID', 'Tag', 1, '*'), ('CurrentMonth', 'ViewOrder', 'Tag im Monat', 1, '*') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1701, 'Aktueller Monat', 'tsDataViewTemp.ViewOrder') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1701, 'CurrentMonth') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
 -- 029 shopping cart: site type 29 (class 17) adds products to the visitor's cart (site 29), site
 -- type 291 (class 20) turns the cart into a sales order of order type 2 (site 291).
 -- ---------------------------------------------------------------------------------------------
@@ -2751,6 +2791,30 @@ INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, IsOrd
   (9381, 'Angelegt', 1, 0, -1, 0, -1), (9382, 'Material angelegt', 1, 2, 0, -1, -1) ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
+-- 132 BusinessTasks.Reporting.SalesBasics: the sales master-data reports by their reporting names
+-- (its Commissions under a prefix, 133 holds the name), and the commission groups they list.
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('ABCCustomers', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'ABCCustomers', 'dorrador.BusinessTasks.Reporting.SalesBasics.ABCCustomers'),
+  ('ABCProducts', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'ABCProducts', 'dorrador.BusinessTasks.Reporting.SalesBasics.ABCProducts'),
+  ('ABCSuppliers', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'ABCSuppliers', 'dorrador.BusinessTasks.Reporting.SalesBasics.ABCSuppliers'),
+  ('CommissionGroups', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'CommissionGroups', 'dorrador.BusinessTasks.Reporting.SalesBasics.CommissionGroups'),
+  ('SalesBasicsCommissions', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'Commissions', 'dorrador.BusinessTasks.Reporting.SalesBasics.Commissions'),
+  ('CustomerProductDiscGrp', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'CustomerProductDiscGrp', 'dorrador.BusinessTasks.Reporting.SalesBasics.CustomerProductDiscGrp'),
+  ('DiscountLists', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'DiscountLists', 'dorrador.BusinessTasks.Reporting.SalesBasics.DiscountLists'),
+  ('DiscountListsList', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'DiscountListsList', 'dorrador.BusinessTasks.Reporting.SalesBasics.DiscountListsList'),
+  ('DiscountMatrix', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'DiscountMatrix', 'dorrador.BusinessTasks.Reporting.SalesBasics.DiscountMatrix'),
+  ('PriceLists', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'PriceLists', 'dorrador.BusinessTasks.Reporting.SalesBasics.PriceLists'),
+  ('PriceListsList', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'PriceListsList', 'dorrador.BusinessTasks.Reporting.SalesBasics.PriceListsList'),
+  ('PriceMatrix', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'PriceMatrix', 'dorrador.BusinessTasks.Reporting.SalesBasics.PriceMatrix')
+ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdCommissionGroups (CommissionGroupName varchar(50) PRIMARY KEY, CommissionGroupDesc varchar(255),
+  CommissionBase integer NOT NULL DEFAULT 0, CommissionDueType integer NOT NULL DEFAULT 0, CommissionRate numeric(19,4) NOT NULL DEFAULT 0);
+INSERT INTO tdCommissionGroups (CommissionGroupName, CommissionGroupDesc, CommissionBase, CommissionDueType, CommissionRate) VALUES
+  ('AUSSEN', 'Außendienst', 1, 0, 5), ('INNEN', 'Innendienst', 0, 0, 2.5), ('SHOP', 'Webshop', 3, 0, 1)
+ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
 -- 033 CMS transfer: the tables a site-group export takes (tsCMSTransfer: key field and the fields
 -- that refer to other records), the old-to-new ID mapping of the imports and the CMS change log;
 -- site group 331 (tree 1.331.) with site 331 is exported and imported into group 332.
@@ -2781,6 +2845,23 @@ INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdCMSSites', 1000), ('
 ALTER TABLE tdPurchaseOrderTypes ADD COLUMN IF NOT EXISTS Fincancials integer NOT NULL DEFAULT 0;
 ALTER TABLE tdPurchaseOrderPos ADD COLUMN IF NOT EXISTS Turnover numeric(19,4) NOT NULL DEFAULT 0;
 
+-- ---------------------------------------------------------------------------------------------
+-- 036 BusinessTasks.Reporting.MapReports: the timer service that geocodes addresses without map
+-- coordinates (TimerService / Timer, after 091's mail timer) while the general property
+-- TimerMapRequest is on, its request log, and the setting that points its requests at the
+-- geocoding stand-in (stubs/Geocoder, the general property GeocoderURL when set).
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS MapLat numeric(12,6), ADD COLUMN IF NOT EXISTS MapLng numeric(12,6);
+ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryDesc varchar(100);
+INSERT INTO tdCountries (CountryID, CountryDesc) VALUES ('DE', 'Deutschland') ON CONFLICT (CountryID) DO UPDATE SET CountryDesc = 'Deutschland';
+CREATE TABLE IF NOT EXISTS tdMapCoordinatesRequestLog (MapRequestID integer PRIMARY KEY, AddressID integer, RequestURL text,
+  ElapsedMilliseconds integer, ResponseXML text, LogMessage text, RequestTime timestamp);
+INSERT INTO tdAddresses (AddressID, Name1, Street, PostalCode, City, Country) VALUES (3601, 'Kartenkunde', 'Musterstrasse 1', '10115', 'Berlin', 'DE')
+ON CONFLICT (AddressID) DO NOTHING;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('TimerService', 'Timer', 1, 2, 3, 'dorrador.BusinessTasks.Reporting.MapReports', 'dorrador.BusinessTasks.Reporting.MapReports.AddressCoordinatesTimerService'),
+  ('MapReportMethods', 'GetCoordinatesNominatim', 1, 1, 4, 'Geocoder', 'Geocoder.GeocoderSetting')
+ON CONFLICT DO NOTHING;
 -- 050: an impersonal account's own DATEV number and whether DATEV books its tax itself.
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS DatevAccount varchar(20), ADD COLUMN IF NOT EXISTS DatevAutomatic smallint NOT NULL DEFAULT 0;
 
@@ -2801,4 +2882,25 @@ INSERT INTO tdPPSOrders (PPSOrderID, PPSOrderNumber, ProductID, OrderQuantity) V
 INSERT INTO tdPPSOrderStates (PPSOrderID, State1, State3) VALUES (11701, 10, 4) ON CONFLICT DO NOTHING;
 INSERT INTO tdPPSOrderPositions (PPSOrderPosID, PPSOrderID, PosIndex, ComponentPosTypeID, ReferenceKeyID, ComponentQuantity) VALUES
   (1170101, 11701, 1, 2, 11711, 2.5) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 073 FrontendApp.AspScheduler: what the calendar views read: the allocations of a resource with
+-- their tasks (times, private flag, reminder, appointment type) and the user's calendar settings
+-- (tsUserResourceAllocationEvents), the data permissions it checks (BaseEdit_Appointments);
+-- resource 3651's customer appointment of 10 March 2026.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdResourceAllocation ADD COLUMN IF NOT EXISTS AllocDesc varchar(255);
+ALTER TABLE tsTasks ADD COLUMN IF NOT EXISTS TaskTimeFrom timestamp, ADD COLUMN IF NOT EXISTS TaskTimeTo timestamp,
+  ADD COLUMN IF NOT EXISTS IsPrivate smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Remind smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS AppointmentTypeID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsUserResourceAllocationEvents (UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  EventName varchar(100), ShowInCalendar smallint NOT NULL DEFAULT 0, PRIMARY KEY (UserName, UserType, EventName));
+CREATE TABLE IF NOT EXISTS tsSecDataPermissions (PermissionName varchar(255) PRIMARY KEY, PermissionTree varchar(255), PermissionDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tsSecDataPermissionUsers (PermissionName varchar(255), UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  DivisionNr integer NOT NULL DEFAULT 0, UserRightRead integer NOT NULL DEFAULT 0, UserRightUpdate integer NOT NULL DEFAULT 0,
+  UserRightInsert integer NOT NULL DEFAULT 0, UserRightDelete integer NOT NULL DEFAULT 0, PRIMARY KEY (PermissionName, UserName, UserType, DivisionNr));
+INSERT INTO tsTasks (TaskID, TaskDesc, TaskType, TaskDate, TaskDueDate, ResourcePlanningID, CreatorName) VALUES
+  (3651, 'Kundentermin', 1, '2026-03-10 10:00', '2026-03-10 11:00', 3651, 'ADM') ON CONFLICT (TaskID) DO NOTHING;
+INSERT INTO tdResourceAllocation (AllocationID, AllocationPlanID, ResourceID, AllocFrom, AllocTo, AllocDesc) VALUES
+  (3651, 3651, 3651, '2026-03-10 10:00', '2026-03-10 11:00', 'Kundentermin') ON CONFLICT (AllocationID) DO NOTHING;
 

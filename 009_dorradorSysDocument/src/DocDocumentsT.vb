@@ -1091,4 +1091,19 @@ Public Class DocDocumentsT
 
 #End Region
 
+    ''' <summary>The document flagged as main picture of a reference (tdDocumentReferences.IsMainPicture), 0 if none.</summary>
+    Public Shared Function glGetMainPicture(oClientInfo As ClientInfo, ByVal lReferenceID As Integer, ByVal lRefType As Integer) As Integer
+        Dim oParams As New QueryParams()
+        oParams.AddParam("ReferenceID", lReferenceID)
+        oParams.AddParam("TypeID", lRefType)
+        Return glGetDBValuePQ(oClientInfo, "DocumentID", "tdDocumentReferences", "ReferenceID=@ReferenceID AND TypeID=@TypeID AND IsMainPicture=-1", oParams, 0, DBUseObjects)
+    End Function
+
+    ''' <summary>True for a document shown as an image, by the rule gsGetDocumentLink tags it: an image content type or a type shown as HTML.</summary>
+    Public Shared Function gbStatAttributIsImage(oClientInfo As ClientInfo, ByVal lDocumentID As Integer) As Boolean
+        Dim oRs As Recordset = grsGetDBRecordsetPQ(oClientInfo, "DocumentTypeDesc,DocumentType", "tdDocuments", "DocumentID=@DocumentID", New QueryParams("DocumentID", lDocumentID.ToString()), "", "", DBUseObjects)
+        If oRs.EOF Then Return False
+        Return InStr(1, oRs.Fields("DocumentTypeDesc").sValue, "image") > 0 OrElse gbGetDBValuePQ(oClientInfo, "ShowAsHTML", "tsDocumentTypes", "DocumentTypeID=@DocumentTypeID", New QueryParams("DocumentTypeID", oRs.Item("DocumentType").sValue), False, DBUseObjects)
+    End Function
+
 End Class

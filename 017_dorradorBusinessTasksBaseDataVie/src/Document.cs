@@ -101,7 +101,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                     {
                         sDetailStatement += "</FONT>";
                     }
-                    bShowAsHTML = DataMethods.gbGetDBValue(oClientInfo, "showAsHTML", "tsDocumentTypes", "DocumentTypeID=" + lDocType.ToString(), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    bShowAsHTML = DataMethods.gbGetDBValue(oClientInfo, "showAsHTML", "tsDocumentTypes", "DocumentTypeID=" + lDocType.ToString(), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // A row without a document (ID 0) gets an empty content value.
                     if (lDocID != 0)
                     {

@@ -186,8 +186,8 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                     if (bEMailCCAliasMail) { oDataView.rsData.get_Item("EMail_EMailCCAliasMail").Value = oEMail.sCCAliasWithEMail; }
                     if (bEMailBCCAliasMail) { oDataView.rsData.get_Item("EMail_EMailBCCAliasMail").Value = oEMail.sBCCAliasWithEMail; }
 
-                    if (bReceivedDateDayMonth) { oDataView.rsData.get_Item("EMail_ReceivedDateDayMonth").Value = DataTypeFunctions.gsFormatDate(oEMail.dtReceivedDate, DataTypeFunctions.wfEnumDateFormats.DisplayNumericDayMonthYear); }
-                    if (bReceivedDateTimeShort) { oDataView.rsData.get_Item("EMail_ReceivedDateTimeShort").Value = DataTypeFunctions.gsFormatDate(oEMail.dtReceivedDate, DataTypeFunctions.wfEnumDateFormats.DisplayNumericTimeShort); }
+                    if (bReceivedDateDayMonth) { oDataView.rsData.get_Item("EMail_ReceivedDateDayMonth").Value = DataTypeFunctions.gsFormatDate(oEMail.dtReceivedDate, DataTypeFunctions.wfEnumDateFormats.wfDateFormatShortDate); }
+                    if (bReceivedDateTimeShort) { oDataView.rsData.get_Item("EMail_ReceivedDateTimeShort").Value = DataTypeFunctions.gsFormatDate(oEMail.dtReceivedDate, DataTypeFunctions.wfEnumDateFormats.wfDateFormatShortTime); }
 
                     if (bHasDocuments)
                     {

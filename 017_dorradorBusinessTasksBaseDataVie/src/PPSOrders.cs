@@ -59,21 +59,21 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
 						{
 							// End is the latest work plan EndDate; an order with no work plans
 							// falls back to DateTime of zero ticks before formatting.
-							oDataView.rsData.get_Item("PPSOrders_PPSOrderEndDate").Value = DataTypeFunctions.gsFormatDate(DataMethods.gdtGetDBValue(oClientInfo, "max(EndDate)", "tdPPSOrderWorkplans", "tdPPSOrderWorkplans.PPSOrderID=" + lPPSOrderID, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData), DataTypeFunctions.wfEnumDateFormats.wfShortdate);
+							oDataView.rsData.get_Item("PPSOrders_PPSOrderEndDate").Value = DataTypeFunctions.gsFormatDate(DataMethods.gdtGetDBValue(oClientInfo, "max(EndDate)", "tdPPSOrderWorkplans", "tdPPSOrderWorkplans.PPSOrderID=" + lPPSOrderID, new DateTime(0), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData), DataTypeFunctions.wfEnumDateFormats.wfDateFormatShortDate);
 						}
 						if (oDataView.rsData.Fields.get_bItemExists("PPSOrders_PPSOrderEndDateTime"))
 						{
-							oDataView.rsData.get_Item("PPSOrders_PPSOrderEndDateTime").Value = DataTypeFunctions.gsFormatDate(DataMethods.gdtGetDBValue(oClientInfo, "max(EndDate)", "tdPPSOrderWorkplans", "tdPPSOrderWorkplans.PPSOrderID=" + lPPSOrderID, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData), DataTypeFunctions.wfEnumDateFormats.wfShortDateTime);
+							oDataView.rsData.get_Item("PPSOrders_PPSOrderEndDateTime").Value = DataTypeFunctions.gsFormatDate(DataMethods.gdtGetDBValue(oClientInfo, "max(EndDate)", "tdPPSOrderWorkplans", "tdPPSOrderWorkplans.PPSOrderID=" + lPPSOrderID, new DateTime(0), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData), DataTypeFunctions.wfEnumDateFormats.wfDateFormatDateTime);
 						}
 						if (oDataView.rsData.Fields.get_bItemExists("PPSOrders_PPSOrderStartDate"))
 						{
 							// Start is the earliest work plan Startdate, with the same zero
 							// fallback.
-							oDataView.rsData.get_Item("PPSOrders_PPSOrderStartDate").Value = DataTypeFunctions.gsFormatDate(DataMethods.gdtGetDBValue(oClientInfo, "min(Startdate)", "tdPPSOrderWorkplans", "tdPPSOrderWorkplans.PPSOrderID=" + lPPSOrderID, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData), DataTypeFunctions.wfEnumDateFormats.wfShortdate);
+							oDataView.rsData.get_Item("PPSOrders_PPSOrderStartDate").Value = DataTypeFunctions.gsFormatDate(DataMethods.gdtGetDBValue(oClientInfo, "min(Startdate)", "tdPPSOrderWorkplans", "tdPPSOrderWorkplans.PPSOrderID=" + lPPSOrderID, new DateTime(0), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData), DataTypeFunctions.wfEnumDateFormats.wfDateFormatShortDate);
 						}
 						if (oDataView.rsData.Fields.get_bItemExists("PPSOrders_PPSOrderStartDateTime"))
 						{
-							oDataView.rsData.get_Item("PPSOrders_PPSOrderStartDateTime").Value = DataTypeFunctions.gsFormatDate(DataMethods.gdtGetDBValue(oClientInfo, "min(Startdate)", "tdPPSOrderWorkplans", "tdPPSOrderWorkplans.PPSOrderID=" + lPPSOrderID, new DateTime(0), PublicEnums.wfEnumDataSources.wfDataSourceData), DataTypeFunctions.wfEnumDateFormats.wfShortDateTime);
+							oDataView.rsData.get_Item("PPSOrders_PPSOrderStartDateTime").Value = DataTypeFunctions.gsFormatDate(DataMethods.gdtGetDBValue(oClientInfo, "min(Startdate)", "tdPPSOrderWorkplans", "tdPPSOrderWorkplans.PPSOrderID=" + lPPSOrderID, new DateTime(0), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData), DataTypeFunctions.wfEnumDateFormats.wfDateFormatDateTime);
 						}
 					}
 

@@ -125,11 +125,11 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
 				lCustomerID = this.mlGetCustomerID(oClientInfo);
 				// Currency unit and sign are looked up once for the resolved customer and reused
 				// for every row.
-				sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrencyUnit", "tdCustomers", "CustomerID=" + lCustomerID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-				sCurrSign = DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + sCurrUnit.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrencyUnit", "tdCustomers", "CustomerID=" + lCustomerID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+				sCurrSign = DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + sCurrUnit.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-				sNoPriceCSource = DataMethods.gsGetDBValue(oClientInfo, "SourceQuery", "tsDataCombo", "DataComboName=" + DataTools.gsStr2Sql("VariantsMain"), String.Empty, PublicEnums.wfEnumDataSources.wfDataSourceData);
-				bNoPrice = DataTypeFunctions.gbCBool(DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" + DataTools.gsStr2Sql("UseNoPriceText"), false, PublicEnums.wfEnumDataSources.wfDataSourceData));
+				sNoPriceCSource = DataMethods.gsGetDBValue(oClientInfo, "SourceQuery", "tsDataCombo", "DataComboName=" + DataTools.gsStr2Sql("VariantsMain"), String.Empty, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+				bNoPrice = DataTypeFunctions.gbCBool(DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" + DataTools.gsStr2Sql("UseNoPriceText"), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 				if (bNoPrice)
 				{
 					var sUserLanguage = oClientInfo.oSessionCache.gsGetValue("DataView", "Info", "Global_UserLanguage", oClientInfo.oClientProperties.sCurrentLanguage);
@@ -155,7 +155,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
 						lProductID = oDataView.rsData.get_Item("Products_ProductID").lValue;
 						// The VariantsMain combo query takes the product id for $P1; its first
 						// row's VariantID is stored, or 0 when there is none.
-						var sqlWithoutParams = DataMethods.gsGetDBValue(oClientInfo, "SourceQuery", "tsDataCombo", "DataComboName='VariantsMain'", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+						var sqlWithoutParams = DataMethods.gsGetDBValue(oClientInfo, "SourceQuery", "tsDataCombo", "DataComboName='VariantsMain'", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						var sql = StringFunctions.Replace(sqlWithoutParams, "$P1", lProductID, true);
                         Recordset rsDefaultVariant = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sql);
 						if (rsDefaultVariant.EOF)
@@ -268,7 +268,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                         if (bNoPrice)
                         {
                             // A product's own NoPriceText overrides the translated default.
-                            sNoPriceText = DataMethods.gsGetDBValue(oClientInfo, "NoPriceText", "tdWebShopProducts", "ProductID=" + lProductID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                            sNoPriceText = DataMethods.gsGetDBValue(oClientInfo, "NoPriceText", "tdWebShopProducts", "ProductID=" + lProductID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                             if (string.IsNullOrEmpty(sNoPriceText))
                                 sNoPriceText = sNoPriceTextFromDB;
 
@@ -348,14 +348,14 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
             // The country's default customer, then its country group's default, is tried only when
             // property UseDeliveryTemplateCustomer for CMSID 1 is -1 and the session holds a
             // country.
-            if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" + DataTools.gsStr2Sql("UseDeliveryTemplateCustomer") + " AND CMSID=1", 0, PublicEnums.wfEnumDataSources.wfDataSourceData) == -1)
+            if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdCMSGeneralProperties", "PropertyName=" + DataTools.gsStr2Sql("UseDeliveryTemplateCustomer") + " AND CMSID=1", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == -1)
 			{
 				var country = oClientInfo.oSessionCache.gsGetValue("DataView", "Info", "Global_CountryID", string.Empty);
 				if (country.Length > 0)
 				{
-					lCustomer = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "CountryID=" + DataTools.gsStr2Sql(country), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+					lCustomer = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "CountryID=" + DataTools.gsStr2Sql(country), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (lCustomer == 0)
-						lCustomer = DataMethods.glGetDBValue(oClientInfo, "cg.DefaultCustomer", "tdCountries c LEFT JOIN tdCountryGroups cg ON c.CountryGroup=cg.CountryGroupName", "c.CountryID=" + DataTools.gsStr2Sql(country), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+						lCustomer = DataMethods.glGetDBValue(oClientInfo, "cg.DefaultCustomer", "tdCountries c LEFT JOIN tdCountryGroups cg ON c.CountryGroup=cg.CountryGroupName", "c.CountryID=" + DataTools.gsStr2Sql(country), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				}
 			}
 
@@ -366,11 +366,11 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
 
             //Eine ID ist noch nicht bestimmt -> wir nehmen den Default aus der Länder-tabelle
 			if (lCustomer == 0)
-				lCustomer = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "Webshopdefault=-1", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+				lCustomer = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "Webshopdefault=-1", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             //Immer noch keine ID -> wir nehmen den Default aus der Ländergruppen-tabelle
 			if (lCustomer == 0)
-				lCustomer = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountryGroups", "WebshopDefault=-1", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+				lCustomer = DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountryGroups", "WebshopDefault=-1", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             //Immer noch keine ID -> wir nehmen den Default aus den allgemeinen Properties
             if (lCustomer == 0)

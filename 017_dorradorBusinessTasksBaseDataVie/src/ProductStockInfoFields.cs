@@ -120,7 +120,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                         if (lDivisionNr != 0)
                             sQuery += " AND DivisionNr=" + lDivisionNr;
 
-                        cPlanQty = DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductPlanning WITH (NOLOCK)", sQuery, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        cPlanQty = DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductPlanning WITH (NOLOCK)", sQuery, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         // Available is stock minus undisposable warehouse stock minus planned
                         // quantity: 100 minus 10 minus 25 gives 65.
                         cAvailableStock = cStock - StockProductInfo.gcGetWarehouseStockNoDispo(oClientInfo, lProductID, lVariantID, lDivisionNr);

@@ -85,10 +85,10 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                     // Formats AllocFrom as an entry date; it relies on OnBefore having loaded that
                     // column.
                     if (bDoFromTime)
-                        oDataView.rsData.get_Item("ResourceAllocation_AllocFromTime").Value = DataTypeFunctions.gsFormatDate(oDataView.rsData.get_Item("ResourceAllocation_AllocFrom").dtValue, DataTypeFunctions.wfEnumDateFormats.wfEntryDate);
+                        oDataView.rsData.get_Item("ResourceAllocation_AllocFromTime").Value = DataTypeFunctions.gsFormatDate(oDataView.rsData.get_Item("ResourceAllocation_AllocFrom").dtValue, DataTypeFunctions.wfEnumDateFormats.wfDateFormatShortTime);
 
                     if (bDoToTime)
-                        oDataView.rsData.get_Item("ResourceAllocation_AllocToTime").Value = DataTypeFunctions.gsFormatDate(oDataView.rsData.get_Item("ResourceAllocation_AllocTo").dtValue, DataTypeFunctions.wfEnumDateFormats.wfEntryDate);
+                        oDataView.rsData.get_Item("ResourceAllocation_AllocToTime").Value = DataTypeFunctions.gsFormatDate(oDataView.rsData.get_Item("ResourceAllocation_AllocTo").dtValue, DataTypeFunctions.wfEnumDateFormats.wfDateFormatShortTime);
 
                     oDataView.rsData.MoveNext();
 				}

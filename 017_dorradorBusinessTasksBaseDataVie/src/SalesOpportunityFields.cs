@@ -73,7 +73,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
 				{
 					// Internal sum times rating percent times phase percent, with a missing rating
 					// or phase counted as 100: 1000 at 50 and 80 gives 400.
-					oDataView.rsData.get_Item("SalesOpportunities_OrderSumRating").Value = DataMethods.gcGetDBValue(oClientInfo, "SUM((dbo.tdSalesOpportunities.OrderSumInternal * (ISNULL(dbo.tdSalesOpportunityRatings.RatingValue, 100) / 100)) * (ISNULL(dbo.tdSalesOpportunitySalesPhases.PhaseRatingValue, 100) / 100)) as OpportunitySumRating", "tdSalesOpportunities left join tdSalesOpportunityRatings on tdSalesOpportunityRatings.RatingID = tdSalesOpportunities.OpportunityRating left join tdSalesOpportunitySalesPhases on tdSalesOpportunitySalesPhases.PhaseID = tdSalesOpportunities.SalesPhaseID", "OpportunityID=" + oDataView.rsData.get_Item("PK_SalesOpportunities").lValue.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+					oDataView.rsData.get_Item("SalesOpportunities_OrderSumRating").Value = DataMethods.gcGetDBValue(oClientInfo, "SUM((dbo.tdSalesOpportunities.OrderSumInternal * (ISNULL(dbo.tdSalesOpportunityRatings.RatingValue, 100) / 100)) * (ISNULL(dbo.tdSalesOpportunitySalesPhases.PhaseRatingValue, 100) / 100)) as OpportunitySumRating", "tdSalesOpportunities left join tdSalesOpportunityRatings on tdSalesOpportunityRatings.RatingID = tdSalesOpportunities.OpportunityRating left join tdSalesOpportunitySalesPhases on tdSalesOpportunitySalesPhases.PhaseID = tdSalesOpportunities.SalesPhaseID", "OpportunityID=" + oDataView.rsData.get_Item("PK_SalesOpportunities").lValue.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     oDataView.rsData.MoveNext();
 				}
 				

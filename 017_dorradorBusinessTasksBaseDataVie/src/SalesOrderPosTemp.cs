@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                 // If no order ID was passed, the order with the smallest OrderID is used, so the
                 // view still shows real data.
                 nOrderID = DataMethods.glGetDBValue(oClientInfo, "min(OrderID)", "tdSalesOrders", "",
-                                                    0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                    0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
             // Restricts the temp rows to this client's session. Rows written by other clients stay
@@ -166,18 +166,18 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                             {
                                 switch (dtype)
                                 {
-                                    case DataTypeFunctions.wfEnumDataTypes.dtDate:
+                                    case DataTypeFunctions.wfEnumDataTypes.wfDataTypeDateTime:
                                         // A missing date property falls back to DateTime(0), not
                                         // null.
                                         oDVField.Value = oSalesOrderPos.oMember.get_dtProp(StringFunctions.Mid(oDVField.Name, nViewPrefixLen + 2), new DateTime(0));
                                         break;
-                                    case DataTypeFunctions.wfEnumDataTypes.dtNumber:
+                                    case DataTypeFunctions.wfEnumDataTypes.wfDataTypeInt:
                                         oDVField.Value = oSalesOrderPos.oMember.get_lProp(StringFunctions.Mid(oDVField.Name, nViewPrefixLen + 2));
                                         break;
-                                    case DataTypeFunctions.wfEnumDataTypes.dtCurrency:
+                                    case DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber:
                                         oDVField.Value = oSalesOrderPos.oMember.get_cProp(StringFunctions.Mid(oDVField.Name, nViewPrefixLen + 2));
                                         break;
-                                    case DataTypeFunctions.wfEnumDataTypes.dtText:
+                                    case DataTypeFunctions.wfEnumDataTypes.wfDataTypeString:
                                         oDVField.Value = oSalesOrderPos.oMember.get_sProp(StringFunctions.Mid(oDVField.Name, nViewPrefixLen + 2));
                                         break;
                                 }
@@ -188,7 +188,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                         // Values from the main position record are written after the position's
                         // own values, so they overwrite any field both sources provide.
                         rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSalesOrderMainPos", "MainPositionID=" + nMainPosID, "",
-                                                           "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                           "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (!rs.EOF)
                         {
                             foreach (Field oDVField in oDataView.rsData.Fields)
@@ -205,17 +205,17 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                                     {
                                         switch (dtype)
                                         {
-                                            case DataTypeFunctions.wfEnumDataTypes.dtDate:
-                                                oDVField.Value = rs.Fields.get_Item(StringFunctions.Mid(oDVField.Name, nViewPrefixLen + 2)).dtValue;
+                                            case DataTypeFunctions.wfEnumDataTypes.wfDataTypeDateTime:
+                                                oDVField.Value = rs.get_Fields(StringFunctions.Mid(oDVField.Name, nViewPrefixLen + 2)).dtValue;
                                                 break;
-                                            case DataTypeFunctions.wfEnumDataTypes.dtNumber:
-                                                oDVField.Value = rs.Fields.get_Item(StringFunctions.Mid(oDVField.Name, nViewPrefixLen + 2)).lValue;
+                                            case DataTypeFunctions.wfEnumDataTypes.wfDataTypeInt:
+                                                oDVField.Value = rs.get_Fields(StringFunctions.Mid(oDVField.Name, nViewPrefixLen + 2)).lValue;
                                                 break;
-                                            case DataTypeFunctions.wfEnumDataTypes.dtCurrency:
-                                                oDVField.Value = rs.Fields.get_Item(StringFunctions.Mid(oDVField.Name, nViewPrefixLen + 2)).cValue;
+                                            case DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber:
+                                                oDVField.Value = rs.get_Fields(StringFunctions.Mid(oDVField.Name, nViewPrefixLen + 2)).cValue;
                                                 break;
-                                            case DataTypeFunctions.wfEnumDataTypes.dtText:
-                                                oDVField.Value = rs.Fields.get_Item(StringFunctions.Mid(oDVField.Name, nViewPrefixLen + 2)).sValue;
+                                            case DataTypeFunctions.wfEnumDataTypes.wfDataTypeString:
+                                                oDVField.Value = rs.get_Fields(StringFunctions.Mid(oDVField.Name, nViewPrefixLen + 2)).sValue;
                                                 break;
                                         }
                                     }

@@ -101,11 +101,11 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
             nCustomerID = ShoppingCartFunctions.glGetCustomerID(oClientInfo);
 
             sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrencyUnit", "tdCustomers", "CustomerID=" + nCustomerID,
-                                                 "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                 "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The currency sign is looked up through the customer's currency unit. An unknown
             // customer leads to an empty unit and usually an empty sign.
             sCurrSign = DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + sCurrUnit.gs2Sql(),
-                                                 "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                 "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             Collection oTaxes = null;
             oTaxes = (Collection)oClientInfo.oSessionCache.gvntGetValue("DataView", "Data", "ShoppingCartTaxTemp", oTaxes);

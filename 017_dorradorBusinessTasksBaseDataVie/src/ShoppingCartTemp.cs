@@ -130,9 +130,9 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
             nCustomerID = ShoppingCartFunctions.glGetCustomerID(oClientInfo);
 
             sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrencyUnit", "tdCustomers", "CustomerID=" + nCustomerID,
-                                                 "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                 "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             sCurrSign = DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + sCurrUnit.gs2Sql(),
-                                                 "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                 "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!oDataView.rsData.EOF)
             {
@@ -175,19 +175,19 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                                     {
                                         switch (dtype)
                                         {
-                                            case DataTypeFunctions.wfEnumDataTypes.dtDate:
+                                            case DataTypeFunctions.wfEnumDataTypes.wfDataTypeDateTime:
                                                 oDVField.Value = oShoppingCartPos.Members.get_dtProp(StringFunctions.Mid(oDVField.Name,
                                                                     nViewPrefixLen + 2), new DateTime(0));
                                                 break;
-                                            case DataTypeFunctions.wfEnumDataTypes.dtNumber:
+                                            case DataTypeFunctions.wfEnumDataTypes.wfDataTypeInt:
                                                 oDVField.Value = oShoppingCartPos.Members.get_lProp(StringFunctions.Mid(oDVField.Name,
                                                                     nViewPrefixLen + 2));
                                                 break;
-                                            case DataTypeFunctions.wfEnumDataTypes.dtCurrency:
+                                            case DataTypeFunctions.wfEnumDataTypes.wfDataTypeNumber:
                                                 oDVField.Value = oShoppingCartPos.Members.get_cProp(StringFunctions.Mid(oDVField.Name,
                                                                     nViewPrefixLen + 2));
                                                 break;
-                                            case DataTypeFunctions.wfEnumDataTypes.dtText:
+                                            case DataTypeFunctions.wfEnumDataTypes.wfDataTypeString:
                                                 oDVField.Value = oShoppingCartPos.Members.get_sProp(StringFunctions.Mid(oDVField.Name,
                                                                     nViewPrefixLen + 2));
                                                 break;

@@ -84,7 +84,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                 // Writes the short date format of Tasks_TaskDueDate into the display column of
                 // each row.
                 oDataView.rsData.get_Item("Tasks_TaskDueDateDayMonth").Value = DataTypeFunctions.gsFormatDate(
-                    oDataView.rsData.get_Item("Tasks_TaskDueDate").dtValue, DataTypeFunctions.wfEnumDateFormats.DateFormatShort);
+                    oDataView.rsData.get_Item("Tasks_TaskDueDate").dtValue, DataTypeFunctions.wfEnumDateFormats.wfDateFormatShortDate);
 
                 oDataView.rsData.MoveNext();
             }

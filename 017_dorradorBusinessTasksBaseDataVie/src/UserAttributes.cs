@@ -74,8 +74,8 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                 // lookup by entity name is used only when that value is 0.
                 int lEntityID = 0;
                 // EntityID auf Feld
-                lEntityID = DataMethods.glGetDBValue(oClientInfo, "FieldEntityID", "tsDataViewFields", " DataViewName=" + DataTools.gs2Sql(sEventName)
-                    + " AND FieldName='UserAttributes'", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                lEntityID = DataMethods.glGetDBValue(oClientInfo, "FieldEntityID", "tsDataViewFields", " DataViewName=" + DataTools.gsStr2Sql(sEventName)
+                    + " AND FieldName='UserAttributes'", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lEntityID == 0)
                 {
                     // EntityID aus Entity
@@ -84,11 +84,11 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                         case "CMSText":
                             // Übergabename stimmt nicht mit Entity überein
                             lEntityID = DataMethods.glGetDBValue(oClientInfo, "EntityID", "tsEntities", "EntityName='CMSTexts'",
-                                                                 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                                 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                             break;
                         default:
                             lEntityID = DataMethods.glGetDBValue(oClientInfo, "EntityID", "tsEntities", "EntityName=" + DataTools.gsStr2Sql(sEventName),
-                                                                 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                                 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                             break;
                     }
                 }
@@ -108,7 +108,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                     rsAttributes = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", "RecordID="
                                                                  + DataTypeFunctions.glCInt(oDataView.rsData.get_Fields(objKeyField).sValue).ToString()
                                                                  + " AND EntityID=" + lEntityID.ToString(), "", "",
-                                                                 PublicEnums.wfEnumDataSources.wfDataSourceData);
+                                                                 dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!rsAttributes.EOF)
                     {
                         foreach (DynamicObject oAttrField in oAttrFields)

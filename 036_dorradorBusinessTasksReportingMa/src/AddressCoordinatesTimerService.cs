@@ -20,15 +20,14 @@ namespace dorrador.BusinessTasks.Reporting.MapReports {
     /// <param name="sMsg">Message that is displayed after the method call, if not empty</param>
     public void OnBefore(dorrador.Sys.Data.ClientInfo oClientInfo, string sPublisher, string sEventName, string sParams, ref bool bCancel, ref string sMsg)		
 		{
-			dorrador.Sys.Main.IWfMainMethods_Maintenance_TimerServices wfSysMainMethods = new dorrador.Sys.Main.wfMainMethodsClass();
-			if (wfSysMainMethods.gbGetGeneralProperty(oClientInfo, "TimerMapRequest", false, (int)dorrador.Sys.Main.PublicEnums.wfEnumTreeFilters.wfGeneral))
+			if (dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "TimerMapRequest", false, 0))
 			{
-				wfSysMainMethods.gbSetGeneralProperty(oClientInfo, "TimerServiceHandlerMapRequest", -1, (int)dorrador.Sys.Main.PublicEnums.wfEnumTreeFilters.wfGeneral);
+				dorrador.Sys.Main.GeneralProperties.gbSetGeneralProperty(oClientInfo, "TimerServiceHandlerMapRequest", -1, 0);
 			}
 			else
 			{
 				// With the setting off, the handler property is cleared and nothing else runs.
-				wfSysMainMethods.gbClearGeneralProperty(oClientInfo, "TimerServiceHandlerMapRequest", (int)dorrador.Sys.Main.PublicEnums.wfEnumTreeFilters.wfGeneral);
+				dorrador.Sys.Main.GeneralProperties.gbClearGeneralProperty(oClientInfo, "TimerServiceHandlerMapRequest", 0);
 				return;
 			}
 			oClientInfo.oSessionCache.gbSetValue("GeoCode", "GetGeoData", "FromService", -1);
@@ -36,41 +35,39 @@ namespace dorrador.BusinessTasks.Reporting.MapReports {
 			DynObject.gbNew(sParams);
 			string strDBName = DynObject.get_sProp("DBName");
 			int lDivisionNr = DynObject.get_lProp("DivisionNr", 0);
-			string strCountryCode = wfSysMainMethods.gsGetGeneralProperty(oClientInfo, "Country", null, (int)dorrador.Sys.Main.PublicEnums.wfEnumTreeFilters.wfGeneral);
+			string strCountryCode = dorrador.Sys.Main.GeneralProperties.gsGetGeneralProperty(oClientInfo, "Country", null, 0);
 			// An empty or missing Country setting falls back to DE.
 			if (strCountryCode.bIsNullOrEmpty())
 			{
 				strCountryCode = "DE";
 			}
-			DataMethods_Maintenance_TimerServices wfSysDataMethods = new DataMethods_Maintenance_TimerServices();
 			// Request log entries older than one hour are removed on every run.
-			wfSysDataMethods.glDBDelete(oClientInfo, "tdMapCoordinatesRequestLog", "RequestTime<DATEADD(hour,-1,getdate())");
+			DataMethods2.glDBDelete(oClientInfo, "tdMapCoordinatesRequestLog", "RequestTime<DATEADD(hour,-1,getdate())");
 			// Addresses with no postal code and no city get 0,0, so they no longer count as
 			// missing coordinates.
-			wfSysDataMethods.glDBUpdate(oClientInfo, "tdAddresses", "MapLat=0,MapLng=0", "MapLat is NULL AND PostalCode IS NULL AND City IS NULL");
+			DataMethods2.glDBUpdate(oClientInfo, "tdAddresses", "MapLat=0,MapLng=0", "MapLat is NULL AND PostalCode IS NULL AND City IS NULL");
 			// This must run before the query below, whose inner join on Country skips addresses
 			// with no country.
-			wfSysDataMethods.glDBUpdate(oClientInfo, "tdAddresses", "Country=" + strCountryCode.gs2Sql(), "Country IS NULL OR Country=''");
+			DataMethods2.glDBUpdate(oClientInfo, "tdAddresses", "Country=" + strCountryCode.gs2Sql(), "Country IS NULL OR Country=''");
 			// Addresses whose country has no row in tdCountries are never picked. Inactive rows
 			// come first, then the newest IDs.
-			NonDisposingRs rsr = DataMethods.grsGetDBRecordset(oClientInfo, "TOP 20 AddressID,Street,PostalCode,City,CountryDesc", "tdAddresses a INNER JOIN tdCountries c on a.Country=c.CountryID", "PostalCode IS NOT NULL AND MapLat IS NULL AND MapLng IS NULL", "", "InActive DESC, AddressID DESC", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			Recordset rsr = DataMethods.grsGetDBRecordset(oClientInfo, "TOP 20 AddressID,Street,PostalCode,City,CountryDesc", "tdAddresses a INNER JOIN tdCountries c on a.Country=c.CountryID", "PostalCode IS NOT NULL AND MapLat IS NULL AND MapLng IS NULL", "", "InActive DESC, AddressID DESC", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!rsr.EOF)
 			{
 				Decimal cAddressLat = new Decimal();
 				Decimal cAddressLong = new Decimal();
 				bool bSuccess = false;
-				IMapReportTimerMethods oMapMethods = new MapReportMethodsClass();
-				bSuccess=oMapMethods.gbGetCoordinates(oClientInfo, rsr["AddressID"].lValue, rsr["Street"].sValue, rsr["PostalCode"].sValue, rsr["City"].sValue, rsr["CountryDesc"].sValue, out cAddressLat, out cAddressLong);
+				bSuccess=MapReportMethods.gbGetCoordinates(oClientInfo, rsr["AddressID"].lValue, rsr["Street"].sValue, rsr["PostalCode"].sValue, rsr["City"].sValue, rsr["CountryDesc"].sValue, ref cAddressLat, ref cAddressLong);
 				try
 				{
 					// The returned coordinates are written even when the lookup reports failure.
-					wfSysDataMethods.glDBUpdate(oClientInfo, "tdAddresses", "MapLat=" + cAddressLat.Str() + ",MapLng=" + cAddressLong.Str(), "AddressID=" + rsr["AddressID"].lValue.ToString());
+					DataMethods2.glDBUpdate(oClientInfo, "tdAddresses", "MapLat=" + dorrador.Sys.Tools.DataTypeFunctions.Str(cAddressLat) + ",MapLng=" + dorrador.Sys.Tools.DataTypeFunctions.Str(cAddressLong), "AddressID=" + rsr["AddressID"].lValue.ToString());
 				}
 				catch
 				{
 					// Writing 0,0 after a failed save keeps this address from being picked again
 					// on later runs.
-					wfSysDataMethods.glDBUpdate(oClientInfo, "tdAddresses", "MapLat=0,MapLng=0", "AddressID=" + rsr["AddressID"].lValue.ToString());
+					DataMethods2.glDBUpdate(oClientInfo, "tdAddresses", "MapLat=0,MapLng=0", "AddressID=" + rsr["AddressID"].lValue.ToString());
 				}
 				rsr.MoveNext();
 			}			

@@ -515,7 +515,7 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
 		public static bool gbFillTempMapReportData(ClientInfo oClientInfo, XmlNode oDlgNode)
 		{
 
-			DataMethods2.glDBDelete(oClientInfo, "tsTempMapReportAddressInfos", "UserInitials=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser));
+			DataMethods2.glDBDelete(oClientInfo, "tsTempMapReportAddressInfos", "UserInitials=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser));
             bool bUseTasks, bUseOpenOffers, bUseOrderConfirmations;
 
             bUseTasks = DataTypeFunctions.gbCBool(Xml.XmlFunctions.gsGetXMLSubNodeText(oDlgNode, "chkUseTasks",""));
@@ -556,7 +556,7 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
             }
 
             string sSQL = "INSERT INTO tsTempMapReportAddressInfos (AddressID,UserInitials) " +
-                           " SELECT a.AddressID," + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser) +
+                           " SELECT a.AddressID," + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser) +
                            " FROM tdAddresses a ";
             DataMethods2.glDBExecute(oClientInfo, sSQL);
 
@@ -575,9 +575,9 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
 						if (bUseTasks & bUseOpenTasks)
 						{
 							string sWhere = "TaskDone = 0";
-							sWhere = Extensions.gsClauseAnd(sWhere, "ReferenceAddressID IS NOT NULL");
-							sWhere = Extensions.gsClauseAnd(sWhere, "TaskDueDate >= getdate()");
-                            sWhere = Extensions.gsClauseAnd(sWhere, sTasksClause);
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "ReferenceAddressID IS NOT NULL");
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "TaskDueDate >= getdate()");
+                            sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, sTasksClause);
                             sSqlQuery = " SELECT ReferenceAddressID AS AddressID  FROM tsTasks t  WHERE " + sWhere;
 							sSqlUpdateColumns = "HasTaskData=-1";
 						}
@@ -587,9 +587,9 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
                         if (bUseTasks & bUseDueTasks)
 						{
 							string sWhere = "TaskDone = 0";
-							sWhere = Extensions.gsClauseAnd(sWhere, "ReferenceAddressID IS NOT NULL");
-							sWhere = Extensions.gsClauseAnd(sWhere, "TaskDueDate < getdate()");
-                            sWhere = Extensions.gsClauseAnd(sWhere, sTasksClause);
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "ReferenceAddressID IS NOT NULL");
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "TaskDueDate < getdate()");
+                            sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, sTasksClause);
                             sSqlQuery = " SELECT ReferenceAddressID AS AddressID  FROM tsTasks t  WHERE " + sWhere;
 							sSqlUpdateColumns = "HasTaskData=-1";
 						}
@@ -599,8 +599,8 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
                         if (bUseTasks & bUseNoTasks)
 						{
 							string sWhere = "";
-							sWhere = Extensions.gsClauseAnd(sWhere, "ReferenceAddressID IS NOT NULL");
-							sWhere = Extensions.gsClauseAnd(sWhere, sTasksClause);
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "ReferenceAddressID IS NOT NULL");
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, sTasksClause);
                             sSqlQuery = " SELECT AddressID FROM tdAddresses WHERE AddressID NOT IN ( SELECT ReferenceAddressID  FROM tsTasks t  WHERE  " + sWhere + ")";
 							sSqlUpdateColumns = "HasTaskData=-1";
 						}
@@ -609,8 +609,8 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
                         if (bUseTasks & bUseFinishedTasks)
 						{
 							string sWhere = "TaskDone = -1";
-							sWhere = Extensions.gsClauseAnd(sWhere, "ReferenceAddressID IS NOT NULL");
-							sWhere = Extensions.gsClauseAnd(sWhere, sTasksClause);
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "ReferenceAddressID IS NOT NULL");
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, sTasksClause);
                             sSqlQuery = " SELECT ReferenceAddressID AS AddressID  FROM tsTasks t  WHERE " + sWhere;
 							sSqlUpdateColumns = "HasTaskData=-1";
 						}
@@ -645,21 +645,21 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
 						if (bUseOpenOffers)
 						{
 							string sWhere = "";
-							sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrders.Completed = 0");
-							sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderCompleted = 0");
-							sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrderTypes.IsOffer <> 0");
-							sWhere = Extensions.gsClauseAnd(sWhere, "NOT EXISTS(SELECT sop2.OrderPosID FROM tdSalesOrderPos sop2 INNER JOIN tdSalesOrderPos sop ON sop.OrderPosID = sop2.ReferencePosID WHERE sop.OrderID = tdSalesOrders.OrderID)");
-                            sWhere = Extensions.gsClauseAnd(sWhere, sOrderClause);
-                            sWhere = Extensions.gsClauseAnd(sWhere, sOrdersClause);
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrders.Completed = 0");
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderCompleted = 0");
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrderTypes.IsOffer <> 0");
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "NOT EXISTS(SELECT sop2.OrderPosID FROM tdSalesOrderPos sop2 INNER JOIN tdSalesOrderPos sop ON sop.OrderPosID = sop2.ReferencePosID WHERE sop.OrderID = tdSalesOrders.OrderID)");
+                            sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, sOrderClause);
+                            sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, sOrdersClause);
 
 							if (orsTaskSettings["ConditionValueFrom1"].sValue != "")
-                                sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderDate >= " + DataTools.gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate.AddDays(orsTaskSettings["ConditionValueFrom1"].lValue)));
+                                sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderDate >= " + DataTools.gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate.AddDays(orsTaskSettings["ConditionValueFrom1"].lValue)));
 							if (orsTaskSettings["ConditionValueTo1"].sValue != "")
-								sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderDate <= " + DataTools.gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate.AddDays(orsTaskSettings["ConditionValueTo1"].lValue)));
+								sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderDate <= " + DataTools.gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate.AddDays(orsTaskSettings["ConditionValueTo1"].lValue)));
 							if (orsTaskSettings["ConditionValueFrom2"].sValue != "")
-                                sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderSumGross * (CASE WHEN tdSalesOrders.CurrRate> 0 THEN tdSalesOrders.CurrRate ELSE 1 END) >= " + orsTaskSettings["ConditionValueFrom2"].lValue.ToString());
+                                sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderSumGross * (CASE WHEN tdSalesOrders.CurrRate> 0 THEN tdSalesOrders.CurrRate ELSE 1 END) >= " + orsTaskSettings["ConditionValueFrom2"].lValue.ToString());
 							if (orsTaskSettings["ConditionValueTo2"].sValue != "")
-								sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderSumGross * (CASE WHEN tdSalesOrders.CurrRate> 0 THEN tdSalesOrders.CurrRate ELSE 1 END) <= " + orsTaskSettings["ConditionValueTo2"].lValue.ToString());
+								sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderSumGross * (CASE WHEN tdSalesOrders.CurrRate> 0 THEN tdSalesOrders.CurrRate ELSE 1 END) <= " + orsTaskSettings["ConditionValueTo2"].lValue.ToString());
 
 							sSqlQuery = " SELECT tdSalesOrders.AddressID  FROM tdSalesOrders   INNER JOIN tdSalesOrderTypes ON tdSalesOrders.OrderType = tdSalesOrderTypes.OrderType  WHERE  " + sWhere;
 							sSqlUpdateColumns = "HasOpenOffersData=-1";
@@ -670,21 +670,21 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
                         if (bUseOrderConfirmations)
 						{
 							string sWhere = "";
-							sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrders.Completed = 0");
-							sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderCompleted = 0");
-							sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrderMainPos.State1 > tdSalesOrderMainPos.State2");
-							sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrderMainPos.Completed1 = 0");
-                            sWhere = Extensions.gsClauseAnd(sWhere, sOrderClause);
-                            sWhere = Extensions.gsClauseAnd(sWhere, sOrdersClause);
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrders.Completed = 0");
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderCompleted = 0");
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrderMainPos.State1 > tdSalesOrderMainPos.State2");
+							sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrderMainPos.Completed1 = 0");
+                            sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, sOrderClause);
+                            sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, sOrdersClause);
 
 							if (orsTaskSettings["ConditionValueFrom1"].sValue != "")
-								sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderDate >= " + DataTools.gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate.AddDays(orsTaskSettings["ConditionValueFrom1"].lValue)));
+								sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderDate >= " + DataTools.gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate.AddDays(orsTaskSettings["ConditionValueFrom1"].lValue)));
 							if (orsTaskSettings["ConditionValueTo1"].sValue != "")
-								sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderDate <= " + DataTools.gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate.AddDays(orsTaskSettings["ConditionValueTo1"].lValue)));
+								sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderDate <= " + DataTools.gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate.AddDays(orsTaskSettings["ConditionValueTo1"].lValue)));
 							if (orsTaskSettings["ConditionValueFrom2"].sValue != "")
-								sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderSumGross * (CASE WHEN tdSalesOrders.CurrRate> 0 THEN tdSalesOrders.CurrRate ELSE 1 END) >= " + orsTaskSettings["ConditionValueFrom2"].lValue.ToString());
+								sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderSumGross * (CASE WHEN tdSalesOrders.CurrRate> 0 THEN tdSalesOrders.CurrRate ELSE 1 END) >= " + orsTaskSettings["ConditionValueFrom2"].lValue.ToString());
 							if (orsTaskSettings["ConditionValueTo2"].sValue != "")
-								sWhere = Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderSumGross * (CASE WHEN tdSalesOrders.CurrRate> 0 THEN tdSalesOrders.CurrRate ELSE 1 END) <= " + orsTaskSettings["ConditionValueTo2"].lValue.ToString());
+								sWhere = dorrador.Sys.Data.Extensions.gsClauseAnd(sWhere, "tdSalesOrders.OrderSumGross * (CASE WHEN tdSalesOrders.CurrRate> 0 THEN tdSalesOrders.CurrRate ELSE 1 END) <= " + orsTaskSettings["ConditionValueTo2"].lValue.ToString());
 
 							sSqlQuery = " SELECT tdSalesOrders.AddressID  FROM tdSalesOrders  INNER JOIN tdSalesOrderMainPos on tdSalesOrders.OrderID = tdSalesOrderMainPos.InitialOrderID  WHERE  " + sWhere;
 							sSqlUpdateColumns = "HasOrderConfirmationsData=-1";
@@ -695,14 +695,14 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
 				if (sSqlQuery != "")
 				{
 					//HasData-Felder updaten
-					string strSQLJoin = "tsTempMapReportAddressInfos mrai  INNER JOIN( " + sSqlQuery + " ) as tAddressIDs on mrai.AddressID = tAddressIDs.AddressID AND mrai.UserInitials = " + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser);
+					string strSQLJoin = "tsTempMapReportAddressInfos mrai  INNER JOIN( " + sSqlQuery + " ) as tAddressIDs on mrai.AddressID = tAddressIDs.AddressID AND mrai.UserInitials = " + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser);
 
 					if (orsTaskSettings["MarkerSymbol"].sValue.Length > 0 || orsTaskSettings["MarkerColor"].sValue.Length > 0)
 					{
 						if (sSqlUpdateColumns.Length > 0)
 							sSqlUpdateColumns += ",";
-						sSqlUpdateColumns += "MarkerSymbol= CASE WHEN MarkerSymbol IS NULL THEN " + Extensions.gs2Sql(orsTaskSettings["MarkerSymbol"].sValue) + " ELSE MarkerSymbol END, "
-							+ "MarkerColor= CASE WHEN MarkerColor IS NULL THEN " + Extensions.gs2Sql(orsTaskSettings["MarkerColor"].sValue) + " ELSE MarkerColor END ";
+						sSqlUpdateColumns += "MarkerSymbol= CASE WHEN MarkerSymbol IS NULL THEN " + dorrador.Sys.Data.Extensions.gs2Sql(orsTaskSettings["MarkerSymbol"].sValue) + " ELSE MarkerSymbol END, "
+							+ "MarkerColor= CASE WHEN MarkerColor IS NULL THEN " + dorrador.Sys.Data.Extensions.gs2Sql(orsTaskSettings["MarkerColor"].sValue) + " ELSE MarkerColor END ";
 
 						string sUpdateSQL = "UPDATE mrai "
 								+ " SET " + sSqlUpdateColumns + " FROM " + strSQLJoin;
@@ -966,7 +966,7 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
 					sWhere = DataTools.gsClauseAnd(sWhere, "HasOpenOffersData=-1");
 
 				sSQL += ",rai.MarkerColor,rai.MarkerSymbol";
-				sFrom = sFrom + " LEFT JOIN tsTempMapReportAddressInfos rai ON a.AddressID = rai.AddressID AND UserInitials = " + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser);
+				sFrom = sFrom + " LEFT JOIN tsTempMapReportAddressInfos rai ON a.AddressID = rai.AddressID AND UserInitials = " + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser);
                 sWhere = DataTools.gsClauseAnd(sWhere, "(rai.MarkerColor IS NOT NULL OR rai.MarkerSymbol IS NOT NULL)");
 			}
 

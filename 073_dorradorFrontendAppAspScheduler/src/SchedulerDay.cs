@@ -9,7 +9,6 @@ using dorrador.Sys.Tools;
 using System.Web;
 using System.Web.UI;
 using System.Web.UI.WebControls;
-using dorrador.FrontendApp.AspCalendar;
 
 namespace dorrador.FrontendApp.AspScheduler
 {

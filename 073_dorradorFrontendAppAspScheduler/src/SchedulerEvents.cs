@@ -876,11 +876,11 @@ namespace dorrador.FrontendApp.AspScheduler
                     var lTime = DataTypeFunctions.glCInt(sTemp[3]);
                     var lMaxWorkingTime = DataTypeFunctions.glCInt(sTemp[4]);
 
-                    var lPercentage = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(cMinPercent == 0 ? cMaxPercent : (100 + cMinPercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundBankers));
+                    var lPercentage = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(cMinPercent == 0 ? cMaxPercent : (100 + cMinPercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal));
 
-                    cReversePercent = DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(0.01m * lHeightTimeColumn * Math.Min(100, cReversePercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundBankers);
-                    cMaxPercent = DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(0.01m * lHeightTimeColumn * Math.Min(100, cMaxPercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundBankers);
-                    cMinPercent = DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(0.01m * lHeightTimeColumn * Math.Min(100, cMinPercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundBankers);
+                    cReversePercent = DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(0.01m * lHeightTimeColumn * Math.Min(100, cReversePercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal);
+                    cMaxPercent = DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(0.01m * lHeightTimeColumn * Math.Min(100, cMaxPercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal);
+                    cMinPercent = DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(0.01m * lHeightTimeColumn * Math.Min(100, cMinPercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal);
 
                     sTrafficLightDiv = "";
 
@@ -1175,11 +1175,11 @@ namespace dorrador.FrontendApp.AspScheduler
                     var lTime = DataTypeFunctions.glCInt(sTemp[3]);
                     var lMaxWorkingTime = DataTypeFunctions.glCInt(sTemp[4]);
 
-                    var lPercentage = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(cMinPercent == 0 ? cMaxPercent : (100 + cMinPercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundBankers));
+                    var lPercentage = DataTypeFunctions.glCInt(DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(cMinPercent == 0 ? cMaxPercent : (100 + cMinPercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal));
 
-                    cReversePercent = DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(0.01m * lHeightTimeColumn * Math.Min(100, cReversePercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundBankers);
-                    cMaxPercent = DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(0.01m * lHeightTimeColumn * Math.Min(100, cMaxPercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundBankers);
-                    cMinPercent = DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(0.01m * lHeightTimeColumn * Math.Min(100, cMinPercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundBankers);
+                    cReversePercent = DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(0.01m * lHeightTimeColumn * Math.Min(100, cReversePercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal);
+                    cMaxPercent = DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(0.01m * lHeightTimeColumn * Math.Min(100, cMaxPercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal);
+                    cMinPercent = DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(0.01m * lHeightTimeColumn * Math.Min(100, cMinPercent)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeNormal);
 
                     sTrafficLightDiv = "";
 

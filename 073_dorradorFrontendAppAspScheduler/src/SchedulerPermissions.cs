@@ -231,7 +231,7 @@ namespace dorrador.FrontendApp.AspScheduler
 		public static bool gbTaskPermissionInsert(ClientInfo oClientInfo, int lResourceID = 0)
 		    {
 		    if (lResourceID > 0) {
-			if (!ItemApprovals.gbCheckItemPermission(oClientInfo, mlResourceEntityID, lResourceID, Permissions.wfEnumPermissions.wfPmsUpdate,"",0,true))
+			if (!ItemApprovals.gbCheckItemPermission(oClientInfo, mlResourceEntityID, lResourceID, Permissions.wfEnumPermissions.wfPermissionAllowed,"",0,true))
 			    return false;
 		    }
 		    return Permissions.gbCheckDataPermissionInsert(oClientInfo, msDataPermissionItem);
@@ -259,7 +259,7 @@ namespace dorrador.FrontendApp.AspScheduler
 	/// True if the current user has the given item permission on at least one attendee's calendar;
 	/// false with no attendees.
 	/// </summary>
-	private bool gbTaskPermissionAttendee(ClientInfo oClientInfo, Permissions.wfEnumPermissions sAccess = Permissions.wfEnumPermissions.wfPmsExecute)
+	private bool gbTaskPermissionAttendee(ClientInfo oClientInfo, Permissions.wfEnumPermissions sAccess = Permissions.wfEnumPermissions.wfPermissionReadOnly)
 	    {
 	    foreach (int lResourceID in oAttendeeResourceIDs) {
 		if (ItemApprovals.gbCheckItemPermission(moClientInfo, mlResourceEntityID, lResourceID, sAccess)) return true;
@@ -272,7 +272,7 @@ namespace dorrador.FrontendApp.AspScheduler
 	/// True only if every attendee's calendar grants the access; with no attendees the counts are
 	/// both 0, so it returns true.
 	/// </summary>
-	private bool gbTaskPermissionAllAttendees(ClientInfo oClientInfo, Permissions.wfEnumPermissions sAccess = Permissions.wfEnumPermissions.wfPmsExecute)
+	private bool gbTaskPermissionAllAttendees(ClientInfo oClientInfo, Permissions.wfEnumPermissions sAccess = Permissions.wfEnumPermissions.wfPermissionReadOnly)
 	    {
 	    int lPermissionsCount = 0;
 	    foreach (int lResourceID in oAttendeeResourceIDs) {
@@ -291,7 +291,7 @@ namespace dorrador.FrontendApp.AspScheduler
 	    if (!gbTaskPermissionRead(moClientInfo)) return false;
 	    if (bIsCreator || bIsUser || bIsAttendee) return true;
 	    if (bIsPrivate) return false;
-	    if (gbTaskPermissionAttendee(moClientInfo, Permissions.wfEnumPermissions.wfPmsExecute)) return true;
+	    if (gbTaskPermissionAttendee(moClientInfo, Permissions.wfEnumPermissions.wfPermissionReadOnly)) return true;
 	    return (ItemApprovals.gbCheckItemPermission(moClientInfo, mlResourceEntityID, lCreatorResourceID) 
 							|| ItemApprovals.gbCheckItemPermission(moClientInfo, mlResourceEntityID, lUserResourceID));
 	    }
@@ -302,9 +302,9 @@ namespace dorrador.FrontendApp.AspScheduler
 	    if (bIsPrivate && !bIsCreator && !bIsUser && !bIsAttendee) return false;
 	    // Rights on all attendee calendars allow the update only when the creator is not an
 	    // attendee; else creator or user calendar rights decide.
-	    if (!oAttendeeResourceIDs.Contains(lCreatorResourceID) && gbTaskPermissionAllAttendees(moClientInfo, Permissions.wfEnumPermissions.wfPmsUpdate)) return true;
-	    return (ItemApprovals.gbCheckItemPermission(moClientInfo, mlResourceEntityID, lCreatorResourceID, Permissions.wfEnumPermissions.wfPmsUpdate) 
-							|| ItemApprovals.gbCheckItemPermission(moClientInfo, mlResourceEntityID, lUserResourceID, Permissions.wfEnumPermissions.wfPmsUpdate));
+	    if (!oAttendeeResourceIDs.Contains(lCreatorResourceID) && gbTaskPermissionAllAttendees(moClientInfo, Permissions.wfEnumPermissions.wfPermissionAllowed)) return true;
+	    return (ItemApprovals.gbCheckItemPermission(moClientInfo, mlResourceEntityID, lCreatorResourceID, Permissions.wfEnumPermissions.wfPermissionAllowed) 
+							|| ItemApprovals.gbCheckItemPermission(moClientInfo, mlResourceEntityID, lUserResourceID, Permissions.wfEnumPermissions.wfPermissionAllowed));
 	    }
 
 	    
@@ -317,15 +317,15 @@ namespace dorrador.FrontendApp.AspScheduler
 		const string lField = "ClientValue";
 		const string lTable = "tsClientValues";
 		string lCondition = "ValueName = 'ClientInfoTabletMode' AND ClientID = " + moClientInfo.sClientID.gs2Sql();
-		var hasTabletMode = DataMethods.glGetDBValue(moClientInfo, lField, lTable, lCondition, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+		var hasTabletMode = DataMethods.glGetDBValue(moClientInfo, lField, lTable, lCondition, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 		// In tablet mode (-1) a foreign entry can't be deleted while any other resource is
 		// allocated to it.
 		if (hasTabletMode == -1 && oAttendeeResourceIDs.Exists(x => x!= lCurrentUserResourceID)) return false;
 	    }
 	    if (bIsPrivate && !bIsCreator && !bIsUser && !bIsAttendee) return false;
-	    if (!oAttendeeResourceIDs.Contains(lCreatorResourceID) && gbTaskPermissionAllAttendees(moClientInfo, Permissions.wfEnumPermissions.wfPmsUpdate)) return true;
-	    return (ItemApprovals.gbCheckItemPermission(moClientInfo, mlResourceEntityID, lCreatorResourceID, Permissions.wfEnumPermissions.wfPmsUpdate) 
-							|| ItemApprovals.gbCheckItemPermission(moClientInfo, mlResourceEntityID, lUserResourceID, Permissions.wfEnumPermissions.wfPmsUpdate));
+	    if (!oAttendeeResourceIDs.Contains(lCreatorResourceID) && gbTaskPermissionAllAttendees(moClientInfo, Permissions.wfEnumPermissions.wfPermissionAllowed)) return true;
+	    return (ItemApprovals.gbCheckItemPermission(moClientInfo, mlResourceEntityID, lCreatorResourceID, Permissions.wfEnumPermissions.wfPermissionAllowed) 
+							|| ItemApprovals.gbCheckItemPermission(moClientInfo, mlResourceEntityID, lUserResourceID, Permissions.wfEnumPermissions.wfPermissionAllowed));
 	    }
         #endregion
     }

@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using System.Net;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 
@@ -96,7 +96,7 @@ namespace dorrador.FrontendApp.AspScheduler
                             // The tooltip shows the between share while nothing is over the limit,
                             // otherwise 100 plus the over share, rounded up, e.g. 12.3 over gives
                             // 113%. Used and total hours come from seconds divided by 3600.
-                            sTitle = "title='" + WebUtility.HtmlEncode(oRs["ResourceDesc"].sValue) + "&#10;" + Dictionary.gsTranslate(oClientInfo, "Auslastung") + ": " + DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(BasicFunctions.IIf(cPercentageOver == 0, cPercentageBetween, 100 + cPercentageOver)), 0, DataTypeFunctions.wfEnumRoundMode.wfAlwaysUp).ToString() + "% "
+                            sTitle = "title='" + WebUtility.HtmlEncode(oRs["ResourceDesc"].sValue) + "&#10;" + Dictionary.gsTranslate(oClientInfo, "Auslastung") + ": " + DataTypeFunctions.gcRound(DataTypeFunctions.gcCCur(BasicFunctions.IIf(cPercentageOver == 0, cPercentageBetween, 100 + cPercentageOver)), 0, DataTypeFunctions.wfEnumRoundMode.wfRoundModeUp).ToString() + "% "
                                 + string.Format("({0}/{1}h)'", DataTypeFunctions.gsFormatNumber((decimal)lSecondsUsed / 3600, 2), DataTypeFunctions.gsFormatNumber((decimal)lSecondsTotal / 3600, 2));
                             // Each share is capped at 100% before scaling, so a single segment
                             // never exceeds the row height.

@@ -172,7 +172,7 @@ namespace dorrador.FrontendApp.AspScheduler
             // below. Example: "3, 7" becomes "3,7".
             sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt((object) id)));
             List<string> source = ((IEnumerable<string>)sResourceID.Split(',')).ToList<string>();
-      bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
+      bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
       StringBuilder stringBuilder1 = new StringBuilder();
       // There are three overlap cases: the allocation starts inside the range, ends inside it, or
       // spans it completely.
@@ -259,7 +259,7 @@ namespace dorrador.FrontendApp.AspScheduler
       if (string.IsNullOrWhiteSpace(sResourceID))
         sResourceID = num1.ToString();
       sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt((object) id)));
-      bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
+      bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
       StringBuilder stringBuilder1 = new StringBuilder();
       string str1 = string.Format("AllocTo >= {0} AND AllocFrom <= {1}", (object) sDayStart, (object) sDayEnd);
       if (!flag)
@@ -297,7 +297,7 @@ namespace dorrador.FrontendApp.AspScheduler
             if (string.IsNullOrWhiteSpace(sResourceID))
                 sResourceID = resourceIDCurrentUser.ToString();
             sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt((object) id)));
-            bool isPermanentCrmEvent = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            bool isPermanentCrmEvent = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             startHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
             endHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
             dt = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, startHour, 0, 0);
@@ -309,7 +309,7 @@ namespace dorrador.FrontendApp.AspScheduler
                 dt2 = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, 0, 0, 0).AddDays(1);
             // Strict comparisons here exclude allocations that only touch the window edge.
             // Example: one ending exactly at 08:00 does not show in a view starting at 8.
-            str = string.Format("AllocTo > {0} AND AllocFrom < {1}", (object)Extensions.gs2Sql(dt, true), (object)Extensions.gs2Sql(dt2, true));
+            str = string.Format("AllocTo > {0} AND AllocFrom < {1}", (object)dorrador.Sys.Data.Extensions.gs2Sql(dt, true), (object)dorrador.Sys.Data.Extensions.gs2Sql(dt2, true));
             if (!isPermanentCrmEvent)
                 str = str + " AND TaskID IS NOT NULL";
             if (!SchedulerPermissions.gbTaskPermissionRead(oClientInfo))
@@ -331,8 +331,8 @@ namespace dorrador.FrontendApp.AspScheduler
         public static DynamicObject GetUserResourceAllocationEvents(ClientInfo oClientInfo)
     {
       DynamicObject result = new DynamicObject();
-      QueryParams oParams = new QueryParams("UserName", (object) oClientInfo.oClientProperties.sCurrentUser);
-      Recordset recordset = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "EventName,ShowInCalendar", "tsUserResourceAllocationEvents", "UserType=0 AND UserName=@UserName", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+      QueryParams oParams = new QueryParams("UserName", oClientInfo.oClientProperties.sCurrentUser);
+      Recordset recordset = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "EventName,ShowInCalendar", "tsUserResourceAllocationEvents", "UserType=0 AND UserName=@UserName", oParams, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
       while (!recordset.EOF)
       {
                 result.set_Prop(recordset[0].sValue, (object)recordset[1].lValue);
@@ -342,7 +342,7 @@ namespace dorrador.FrontendApp.AspScheduler
       // and inverted. An absent preference reads as false and so shows tasks.
       if (!result.bPropExists("Tasks"))
       {
-                result.set_Prop("Tasks", (object)!DataMethods.gbGetDBValue(oClientInfo, "PrefValue", "tsUserPreferences", "Preference='NoTasksInCalendarDay' AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, PublicEnums.wfEnumDataSources.wfDataSourceData));
+                result.set_Prop("Tasks", (object)!DataMethods.gbGetDBValue(oClientInfo, "PrefValue", "tsUserPreferences", "Preference='NoTasksInCalendarDay' AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
       }
       return result;
     }
@@ -1114,11 +1114,11 @@ namespace dorrador.FrontendApp.AspScheduler
             num2 = lstResourcIDs.IndexOf(lstAppointment.resourceID);
             // Each resource row is offset by its index in lstResourcIDs times the row height.
             // Under "msie" it is offset by one more pixel per row.
-            newIndex = num2 * lResourceHeight + DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", num2, (object) 0));
+            newIndex = num2 * lResourceHeight + DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", num2, 0));
             if (lstAppointment.isMultiDay && sView.EndsWith("Day"))
-              num6 -= DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", num2, (object) 0));
+              num6 -= DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", num2, 0));
           }
-          num8 -= DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", -1, (object) 0));
+          num8 -= DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", -1, 0));
         }
         // Own appointments get z-index 4 and those of other resources 3, so the user's own bars
         // sit on top.
@@ -1153,9 +1153,9 @@ namespace dorrador.FrontendApp.AspScheduler
             newValue += string.Format(str3, (object) "right", (object) 2);
         }
         osHTML.bAppend(string.Format("<div taskID='{0}' id='{2}' class='Appointment_Content' {4} title='{3}' style='Height:{1}px;{5}", (object) lstAppointment.taskID, (object) num8, (object) lstAppointment.allocationID, (object) fastString1.sString, (object) empty1, (object) newValue));
-        if (Extensions.bIsNotNullOrEmpty(lstAppointment.appointmentTypeColor))
+        if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(lstAppointment.appointmentTypeColor))
           osHTML.bAppend(";background-color:" + lstAppointment.appointmentTypeColor);
-        if (Extensions.bIsNotNullOrEmpty(lstAppointment.appointmentCustomColor))
+        if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(lstAppointment.appointmentCustomColor))
           osHTML.bAppend(";border-color:" + lstAppointment.appointmentCustomColor);
         // Pushes the text down into the visible area when the appointment starts before the first
         // visible hour and ends more than an hour after it. The scale is 1200 px per day. Example:
@@ -1948,7 +1948,7 @@ namespace dorrador.FrontendApp.AspScheduler
             int lVal = recordset["AddressID"].lValue;
             if (lVal > 0)
             {
-                int num4 = DataMethods.glGetDBValue(oClientInfo, "r.DocumentID", "tdDocumentReferences r", "r.IsMainPicture=-1 AND r.ReferenceID=" + lVal.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                int num4 = DataMethods.glGetDBValue(oClientInfo, "r.DocumentID", "tdDocumentReferences r", "r.IsMainPicture=-1 AND r.ReferenceID=" + lVal.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (num4 != 0)
                 {
                     string contentType = "";
@@ -2077,7 +2077,7 @@ namespace dorrador.FrontendApp.AspScheduler
                 }
                 popupHTML.bAppend(string.Format("{0} {1}</p>", (object)Dictionary.gsTranslate(oClientInfo, "bis zum"), (object)recordset["SeriesEndDate"].dtValue.ToShortDateString()));
             }
-            if (User.glGetUserPreference(oClientInfo, "calApptPopup_ReminderTime", false, false, 0) == -1 && Extensions.bIsNotNullOrEmpty(recordset["ReminderDate"].sValue))
+            if (User.glGetUserPreference(oClientInfo, "calApptPopup_ReminderTime", false, false, 0) == -1 && dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(recordset["ReminderDate"].sValue))
             {
                 popupHTML.bAppend(string.Format("<p id='apptPopupReminderDate_{0}' class='ApptPopup_p'>{1}</p>", (object)lTaskID, (object)Dictionary.gsTranslate(oClientInfo, "Erinnern ab:")));
                 popupHTML.bAppend(string.Format("<p id='apptPopupReminderDate_{0}' class='ApptPopup_p'>{1}</p>", (object)lTaskID, (object)recordset["ReminderDate"].dtValue.ToShortDateString()));
@@ -2103,7 +2103,7 @@ namespace dorrador.FrontendApp.AspScheduler
                         oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/exclamation_mark.gif\" class=\"InfoBarIco\">";
                         break;
                 }
-                if (Extensions.bIsNotNullOrEmpty(recordset["AllocationReminderDate"].sValue))
+                if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(recordset["AllocationReminderDate"].sValue))
                     oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/remind.gif\" class=\"InfoBarIco\">";
                 if (recordset["IsPrivate"].lValue == -1L)
                     oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/isPrivate.gif\" class=\"InfoBarIco\">";
@@ -2266,7 +2266,7 @@ namespace dorrador.FrontendApp.AspScheduler
         lHour = lHourStart;
         while (lHour <= num2)
         {
-          fastString.bAppend(string.Format("<div id='{0}' style='text-align: left; width: {1};' class='DayNameItem'>", (object)("DayNameItem_" + lDayNumber.ToString()), BasicFunctions.IIf(lHour == lHourEnd, (object)"auto", (object)((lDivWidth / lHours).ToString() + "px"))));
+          fastString.bAppend(string.Format("<div id='{0}' style='text-align: left; width: {1};' class='DayNameItem'>", (object)("DayNameItem_" + lDayNumber.ToString()), BasicFunctions.IIf(lHour == lHourEnd, "auto", ((lDivWidth / lHours).ToString() + "px"))));
           fastString.bAppend(lHour.ToString("00"));
           fastString.bAppend("</div>");
           ++lHour;
@@ -2364,7 +2364,7 @@ namespace dorrador.FrontendApp.AspScheduler
     /// </summary>
     internal static int mlGetResourceIDOfCurrentUser(ClientInfo oClientInfo)
     {
-            return DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "Userinitials=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            return DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "Userinitials=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
     }
 
     /// <summary>
@@ -2374,15 +2374,15 @@ namespace dorrador.FrontendApp.AspScheduler
     public static List<int> gGetResourceIDs(ClientInfo oClientInfo)
     {
       List<int> intList1 = new List<int>();
-      string sWhere = "Preference LIKE 'calCheckbox_%' AND PrefValue like '-1' AND UserName=" + Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser);
-      Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "Preference", "tsUserPreferences", sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+      string sWhere = "Preference LIKE 'calCheckbox_%' AND PrefValue like '-1' AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser);
+      Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "Preference", "tsUserPreferences", sWhere, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
       while (!recordset.EOF)
       {
         string sValue = recordset["Preference"].sValue;
         // The id is the text after the first underscore. Text that is not a number yields whatever
         // glCInt makes of it.
         int lID = DataTypeFunctions.glCInt((object) sValue.Substring(sValue.IndexOf("_") + 1));
-        if (ItemApprovals.gbCheckItemPermission(oClientInfo, 9500, lID, Permissions.wfEnumPermissions.wfPermissionExecute, "", 0))
+        if (ItemApprovals.gbCheckItemPermission(oClientInfo, 9500, lID, Permissions.wfEnumPermissions.wfPermissionReadOnly, "", 0))
           intList1.Add(lID);
         recordset.MoveNext();
       }

@@ -3,8 +3,6 @@ using System.Collections.Generic;
 
 using static dorrador.Sys.Tools.BasicFunctions;
 using static dorrador.Sys.Tools.DataTypeFunctions;
-using static dorrador.Sys.Tools.NumberFunctions;
-using static dorrador.Sys.Tools.TranslatorFunctions;
 
 namespace dorrador.FrontendApp.AspScheduler
 {

@@ -25,8 +25,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
 				int lDiscountList = Convert.ToInt32(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
-				Recordset rstHelp = DataMethods.grsGetDBRecordset(oClientInfo, "DiscountListDesc,DiscountListType,ValidFrom,ValidTo, ExternalDiscount", "tdDiscountLists", "DiscountListID=" + lDiscountList, "", "", DataSources.wfExternalDB2);
-				string sDiscountList = DataMethods.gsGetDBValue(oClientInfo, "DiscountListDesc", "tdDiscountLists", "DiscountListID=" + lDiscountList, "", DataSources.wfExternalDB2);
+				Recordset rstHelp = DataMethods.grsGetDBRecordset(oClientInfo, "DiscountListDesc,DiscountListType,ValidFrom,ValidTo, ExternalDiscount", "tdDiscountLists", "DiscountListID=" + lDiscountList, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceExternal2);
+				string sDiscountList = DataMethods.gsGetDBValue(oClientInfo, "DiscountListDesc", "tdDiscountLists", "DiscountListID=" + lDiscountList, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceExternal2);
 				sInfoString = Dictionary.gsTranslate(oClientInfo, "Rabattliste: $1");
 				sInfoString = StringFunctions.Replace(sInfoString, "$1", rstHelp.get_Fields("DiscountListDesc").sValue);
 				
@@ -85,7 +85,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 		Recordset IRptInterface.grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
 			Recordset rstData;
-			System.Int32 lPageSize = Convert.ToInt32(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
+			System.Int32 lPageSize = Convert.ToInt32(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 			string sOrder, sSelect;
 			string sClause;
 			string sInternalLanguage;
@@ -161,7 +161,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
 		int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			System.Int32 lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+			System.Int32 lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			System.Int32 lPageCount;
 			string sTables, sClause;
 			sClause = msGetClause(oClientInfo, sParams);
@@ -172,7 +172,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 				" ON p.ProductID = dlp.ProductID  " +
 				" LEFT JOIN tdProductVariants pv ON dlp.ProductID=pv.ProductID AND dlp.VariantID=pv.VariantID ";
 
-			lPageCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", DataSources.wfExternalDB2);
+			lPageCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceExternal2);
 			if (lPageCount > 0)
 			{
 				return (lPageCount - 1) / lPageSize + 1;
@@ -218,7 +218,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 					sClause = sClause.gsClauseAnd("p.ProductGroup=" + sProductGroup.gs2Sql());
 				else
 				{
-					string sTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", DataSources.wfExternalDB2);
+					string sTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceExternal2);
 					if (sTree.bIsNotNullOrEmpty())
 						sClause = sClause.gsClauseAnd("p.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sTree + "%").gs2Sql() + ")");
 					else

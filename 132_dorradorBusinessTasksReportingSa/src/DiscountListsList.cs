@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			System.Int32 lPageSize;
 			string sOrder, sSelect, sClause;
 
-			lPageSize = Convert.ToInt32(Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
+			lPageSize = Convert.ToInt32(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
 			sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
 			sOrder = StringFunctions.Replace(sOrder, "$1.", "dl.");
 			if (sOrder != null && !Regex.IsMatch(sOrder, @"^[A-Za-z0-9_ .,]*$"))
@@ -77,7 +77,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 						break;
 				}
 				if (!DataTypeFunctions.IsDBNull(rstData.get_Fields("HIDDENActionDiscountList").Value))
-					rstData.get_Fields("ActionDiscountList").Value = DataMethods.gsGetDBValue(oClientInfo, "DiscountListDesc", "tdDiscountLists" , "DiscountListID="+rstData.get_Fields("HIDDENActionDiscountList").lValue.ToString(),"",DataSources.wfExternalDB2);
+					rstData.get_Fields("ActionDiscountList").Value = DataMethods.gsGetDBValue(oClientInfo, "DiscountListDesc", "tdDiscountLists" , "DiscountListID="+rstData.get_Fields("HIDDENActionDiscountList").lValue.ToString(),"",dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceExternal2);
 
 				switch (rstData.get_Fields("ExternalDiscount").lValue)
 				{
@@ -107,14 +107,14 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
 		int IRptInterface.glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			System.Int32 lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+			System.Int32 lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			System.Int32 lPageCount;
 			string sTables, sClause;
 			sClause = msGetClause(oClientInfo, sParams);
 
 			sTables = " tdDiscountLists as dl";
 
-			lPageCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", DataSources.wfExternalDB2);
+			lPageCount = DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceExternal2);
 			if (lPageCount > 0)
 			{
 				return (lPageCount - 1) / lPageSize + 1;

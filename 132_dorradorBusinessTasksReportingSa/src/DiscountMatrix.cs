@@ -125,7 +125,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			string sOldPriceGroup = "";
 			string sOldPriceGroupProduct = "";
 
-			lRecordsTotal = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+			lRecordsTotal = Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			lMainMatrixID = DataTypeFunctions.glCInt(Xml.XmlFunctions.gsGetXMLText(sParams, "cboMainMatrixID"));
 			
@@ -259,7 +259,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			// With no matching rows the result is 0 pages, and the page size is never read.
 			if(lRecordsTotal>0)
 			{
-				int lRecordsPerpage = Main.Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+				int lRecordsPerpage = Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 				// Rounds up to whole pages, e.g. 45 records at 20 per page gives (44 / 20) + 1 =
 				// 3.
 				return ((lRecordsTotal - 1) / lRecordsPerpage) + 1;

@@ -116,43 +116,43 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
       RptHeader.gAddItem("70", "Artikelnummer", wfEnumAligns.wfAlignLeft, "");
       RptHeader.gAddItem("*", "Bezeichnung", wfEnumAligns.wfAlignLeft, "");
-      RptHeader.gAddItem("150", "Kurzbezeichnung", wfEnumAligns.wfAlignLeft, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("150", "Kurzbez.(Zusatz)", wfEnumAligns.wfAlignLeft, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("150", "Artikelbezeichnung", wfEnumAligns.wfAlignLeft, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("150", "Artikelbez.(Zusatz)", wfEnumAligns.wfAlignLeft, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("150", "Variantenbez.", wfEnumAligns.wfAlignLeft, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("150", "Varianten-ID", wfEnumAligns.wfAlignLeft, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("100", "Artikelgruppe", wfEnumAligns.wfAlignLeft, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("100", "HST-Nummer", wfEnumAligns.wfAlignLeft, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("250", "Hersteller", wfEnumAligns.wfAlignLeft, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("100", "EAN-Nummer", wfEnumAligns.wfAlignLeft, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("100", "Artikeltyp", wfEnumAligns.wfAlignLeft, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("250", "Langtext", wfEnumAligns.wfAlignLeft, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
+      RptHeader.gAddItem("150", "Kurzbezeichnung", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("150", "Kurzbez.(Zusatz)", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("150", "Artikelbezeichnung", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("150", "Artikelbez.(Zusatz)", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("150", "Variantenbez.", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("150", "Varianten-ID", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("100", "Artikelgruppe", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("100", "HST-Nummer", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("250", "Hersteller", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("100", "EAN-Nummer", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("100", "Artikeltyp", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("250", "Langtext", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHidden);
       if( Editions.gbCheckUserEditions(oClientInfo, "KFM2,WWS,FIL")) RptHeader.gAddItem("70", "Ab Menge", wfEnumAligns.wfAlignRight, "");
       RptHeader.gAddItem("30", "Einheit", wfEnumAligns.wfAlignLeft, "");
-      RptHeader.gAddItem("120", "BME", wfEnumAligns.wfAlignLeft, "",wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
+      RptHeader.gAddItem("120", "BME", wfEnumAligns.wfAlignLeft, "",(int)wfEnumStyles.wfStyleHidden);
       RptHeader.gAddItem("70", "Preis", wfEnumAligns.wfAlignRight, "");
       RptHeader.gAddItem("40", "Währung", wfEnumAligns.wfAlignLeft, "");
       clsRptHeaderItem item;
-      item = RptHeader.goAddItem("90", "Mittlerer EK", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
+      item = RptHeader.goAddItem("90", "Mittlerer EK", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
       item.sNumberFormat = "#0.0000";
-      RptHeader.gAddItem("90", "Durch. Bestand", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      item = RptHeader.goAddItem("90", "Letzer EK", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
+      RptHeader.gAddItem("90", "Durch. Bestand", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      item = RptHeader.goAddItem("90", "Letzer EK", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
       item.sNumberFormat = "#0.0000";
-      item = RptHeader.goAddItem("90", "Kalk. EK", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
+      item = RptHeader.goAddItem("90", "Kalk. EK", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
       item.sNumberFormat = "#0.0000";
-      item = RptHeader.goAddItem("90", "Kalk. EK2", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
+      item = RptHeader.goAddItem("90", "Kalk. EK2", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
       item.sNumberFormat = "#0.0000";
-      RptHeader.gAddItem("75", "Preiseinheit", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("100", "Preis(Netto EW)", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("75", "Int.Wert", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("75", "Differenzwert", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("75", "Abschlag(%)", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("75", "Aufschlag(%)", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("75", "Länge", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("75", "Breite", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("75", "Höhe", wfEnumAligns.wfAlignRight, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
-      RptHeader.gAddItem("80", "Artikelbild", wfEnumAligns.wfAlignCenter, "", wfEnumRptHeaderItemLayout.wfRptHeaderItemHidden);
+      RptHeader.gAddItem("75", "Preiseinheit", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("100", "Preis(Netto EW)", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("75", "Int.Wert", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("75", "Differenzwert", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("75", "Abschlag(%)", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("75", "Aufschlag(%)", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("75", "Länge", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("75", "Breite", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("75", "Höhe", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      RptHeader.gAddItem("80", "Artikelbild", wfEnumAligns.wfAlignCenter, "", (int)wfEnumStyles.wfStyleHidden);
       ReportingTools.gAddAttributeColumns(oClientInfo, 2000, RptHeader, true, "p.ProductID", ref sAttrFields, ref sAttrTables);
 
       RptHeader.gbTranslateDescriptions(oClientInfo, sLanguage, "*");
@@ -336,7 +336,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
           lDocID = DocDocumentsT.glGetMainPicture(oClientInfo, lProductID, 2);
           if (lDocID != 0)
           {
-            var bIsImage = DocDocuments.gbStatAttributIsImage(oClientInfo, lDocID);
+            var bIsImage = DocDocumentsT.gbStatAttributIsImage(oClientInfo, lDocID);
             if (bIsImage)
             {
               string Link;

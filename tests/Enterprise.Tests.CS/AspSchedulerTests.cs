@@ -1,0 +1,36 @@
+using System;
+using System.Text.RegularExpressions;
+using dorrador.FrontendApp.AspScheduler;
+using Xunit;
+
+// 073 AspScheduler: the web calendar's view builders.
+public class AspSchedulerTests
+{
+    // The week grid always starts on the Monday of the date's week: a Sunday belongs to the week
+    // that began six days before, and each of the 7 x 24 hour slots has two half-hour slots.
+    [Fact]
+    public void WeekGridOfASundayRunsFromTheMondayBefore()
+    {
+        string sHtml = SchedulerWeek.BuildSchedulerWeek(1440, 7, new DateTime(2026, 3, 15), 5, null, 100, 60, "", false);
+        Assert.Contains("onTimeSlotClick(\"" + new DateTime(2026, 3, 9).ToString() + "\", 5)", sHtml);
+        Assert.Contains("onTimeSlotClick(\"" + new DateTime(2026, 3, 15, 23, 30, 0).ToString() + "\", 5)", sHtml);
+        Assert.DoesNotContain(new DateTime(2026, 3, 16).ToString(), sHtml);
+        Assert.Equal(168, Regex.Matches(sHtml, "class='OneHourSlot'").Count);
+    }
+}
+
+public class AspSchedulerMonthTests
+{
+    // The month printout: six week rows from the Monday on or before the 1st (23.02. for March
+    // 2026), and the resource's appointment in the cell of its day.
+    [Fact]
+    public void MonthPrintoutListsTheResourcesAppointmentInItsDay()
+    {
+        var oClientInfo = TestSession.goSession();
+        string sHtml = SchedulerEvents.BuildSchedulerTable(oClientInfo, new DateTime(2026, 3, 15), "month", 3651);
+        Assert.Equal(42, Regex.Matches(sHtml, "class='MonthDate'").Count);
+        Assert.Contains("<div class='MonthDate'>23.02</div>", sHtml);
+        Assert.Contains("<div class='MonthDate'>05.04</div>", sHtml);
+        Assert.Contains("Kundentermin", sHtml);
+    }
+}
