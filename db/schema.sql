@@ -1746,7 +1746,7 @@ ON CONFLICT DO NOTHING;
 -- reminders of processed ones (results).
 CREATE TABLE IF NOT EXISTS tdReminderBatches (BatchID integer PRIMARY KEY, BatchDesc varchar(255), UserName varchar(50),
   CreationDate timestamp, ProcessDate timestamp);
-CREATE TABLE IF NOT EXISTS tdReminderSources (SourceID integer PRIMARY KEY, BatchID integer, CustomerID integer, ContactID integer,
+CREATE TABLE IF NOT EXISTS tdReminderSources (ReminderID integer PRIMARY KEY, BatchID integer, CustomerID integer, ContactID integer,
   ReminderLevel integer NOT NULL DEFAULT 0, CreateReminder smallint NOT NULL DEFAULT 0, CurrUnit varchar(10),
   SumInvoiced numeric(19,4) NOT NULL DEFAULT 0, SumPayed numeric(19,4) NOT NULL DEFAULT 0, SumInterest numeric(19,4) NOT NULL DEFAULT 0,
   ReminderFee numeric(19,4) NOT NULL DEFAULT 0);
@@ -1756,7 +1756,7 @@ CREATE TABLE IF NOT EXISTS tdReminderResults (ReminderID integer PRIMARY KEY, Ba
   EMail varchar(255), SendDate timestamp);
 INSERT INTO tdReminderBatches VALUES (13101, 'Mahnlauf März', 'ADM', '2026-03-01', NULL), (13102, 'Mahnlauf Februar', 'ADM', '2026-02-01', '2026-02-02'),
   (13103, 'Mahnlauf Januar', 'OTHER', '2026-01-01', NULL) ON CONFLICT DO NOTHING;
-INSERT INTO tdReminderSources (SourceID, BatchID, CustomerID) VALUES (13101, 13101, 12211), (13102, 13101, 12212), (13103, 13103, 12211)
+INSERT INTO tdReminderSources (ReminderID, BatchID, CustomerID) VALUES (13101, 13101, 12211), (13102, 13101, 12212), (13103, 13103, 12211)
   ON CONFLICT DO NOTHING;
 INSERT INTO tdReminderResults (ReminderID, BatchID, CustomerID) VALUES (13101, 13102, 12211) ON CONFLICT DO NOTHING;
 
@@ -2472,6 +2472,37 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
 ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
+-- 113 BusinessTasks.OpenItems.Reminders: reminder conditions and their levels, the run's batch
+-- with its sources (one a customer and currency) and their open items, the interest per sub row;
+-- the print handler PrintEvent for the reminder document and the SmartReports data source.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdOpenItemsDebtMain ADD COLUMN IF NOT EXISTS LastReminderDate timestamp, ADD COLUMN IF NOT EXISTS WaitState smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS NoReminderUntil timestamp;
+CREATE TABLE IF NOT EXISTS tdReminderConditions (ConditionID integer PRIMARY KEY, ConditionDesc varchar(100), ReminderType integer NOT NULL DEFAULT 0,
+  RemindUntilLevel integer NOT NULL DEFAULT 0, MaxReminderLevel integer NOT NULL DEFAULT 0, InterestFromLevel integer NOT NULL DEFAULT 0,
+  InterestRate numeric(19,4) NOT NULL DEFAULT 0, CurrUnit varchar(10));
+ALTER TABLE tdReminderLevels ADD COLUMN IF NOT EXISTS PaymentPeriod integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReminderFee numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS MinReminderAmount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DeliveryFreeze smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS PrintGroupID integer, ADD COLUMN IF NOT EXISTS LastReminderDate timestamp,
+  ADD COLUMN IF NOT EXISTS IsFreezed smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Country varchar(10);
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS UseForReminders smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdCollectionTypes ADD COLUMN IF NOT EXISTS SendReminder smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdReminderBatches ADD COLUMN IF NOT EXISTS IncomingPaymentsDate timestamp, ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 0;
+ALTER TABLE tdReminderSources ADD COLUMN IF NOT EXISTS ConditionID integer, ADD COLUMN IF NOT EXISTS MaxReminderLevel integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Language varchar(10);
+CREATE TABLE IF NOT EXISTS tdReminderSourcesPos (ReminderID integer, OpenItemID integer, SumInterest numeric(19,4) NOT NULL DEFAULT 0,
+  CreateReminder smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdReminderSourcesPosInterest (ReminderID integer, OpenItemID integer, OpenItemSubID integer, InterestDays integer,
+  Interest numeric(19,4));
+ALTER TABLE tdReminderResults ADD COLUMN IF NOT EXISTS LevelID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ConditionID integer,
+  ADD COLUMN IF NOT EXISTS Language varchar(10), ADD COLUMN IF NOT EXISTS State smallint NOT NULL DEFAULT 0;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('wfSysPrintVarTools.DataFunctions', 'Reminder', 1, 113, 4, 'dorrador.BusinessTasks.OpenItems.Reminders', 'dorrador.BusinessTasks.OpenItems.Reminders.PrintEvent'),
+  ('SmartReports', 'LoadDataSource', 2, 113, 4, 'dorrador.BusinessTasks.OpenItems.Reminders', 'dorrador.BusinessTasks.OpenItems.Reminders.PrintEvent')
+ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
 -- 103 BusinessTasks.Manufacturing.Components: a bill of materials (tdComponents, one row a
 -- product's version) and its positions; a fixed type-1 position brings in the referenced bill.
 -- ---------------------------------------------------------------------------------------------
@@ -2601,6 +2632,38 @@ ALTER TABLE tdCollectionTypes ADD COLUMN IF NOT EXISTS CollectionTypeDesc varcha
   ADD COLUMN IF NOT EXISTS PaymentSystem varchar(50), ADD COLUMN IF NOT EXISTS HasBankAccount smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS Department varchar(100);
 ALTER TABLE tdBankData ADD COLUMN IF NOT EXISTS Bank varchar(100), ADD COLUMN IF NOT EXISTS BankNumber varchar(20), ADD COLUMN IF NOT EXISTS BankAccountNumber varchar(50);
+
+-- ---------------------------------------------------------------------------------------------
+-- 059 BusinessTasks.Accounting.AccountingYearClose: the year close's sessions, its state and
+-- checked requirements; the account types' balance type (1 balance sheet, 0 profit and loss),
+-- the accounts' carry flag and the group accounts left out of the carry; the carry-forward of
+-- ledger accounts, customers and suppliers as server processes (sParams "FiscalYear;SessionID").
+-- 086 BalanceFunctions: balance definitions (positions as a tree, account number ranges) and the
+-- calculated values per user.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdImpersonalAccountTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(100), BalanceType integer NOT NULL DEFAULT 0);
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS AccountType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CarryBooking integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CurrUnit varchar(10);
+ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS BalanceCarryInternal numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdPeriods ADD COLUMN IF NOT EXISTS YearEndPeriod smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdBookingAccounts (AccountName varchar(50), DivisionNr integer NOT NULL DEFAULT 0, ImpersonalAccountID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdGroupAccounts (GroupAccountID integer PRIMARY KEY, ImpersonalAccountID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdGroupAccountsS (GroupAccountID integer PRIMARY KEY, ImpersonalAccountID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdYearsClosed (YearCloseID integer PRIMARY KEY, YearNumber integer, IsClosed smallint NOT NULL DEFAULT 0,
+  UserClosed varchar(50), DateClosed timestamp, BookingSessionID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdYearsClosedRequirements (YearCloseID integer, RequirementKey varchar(50), UserChecked varchar(50), CheckedDate timestamp,
+  IsChecked smallint NOT NULL DEFAULT 0, CheckOrder integer NOT NULL DEFAULT 0, CheckMessage text);
+CREATE TABLE IF NOT EXISTS tdYearsCloseSessions (YearNumber integer, DivisionNr integer, SessionID integer, PRIMARY KEY (YearNumber, DivisionNr));
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CarryBookingAcc', 'dorrador.BusinessTasks.Accounting.AccountingYearClose', 'dorrador.BusinessTasks.Accounting.AccountingYearClose.CarryBookingProcessAcc', 50),
+  ('CarryBookingDebt', 'dorrador.BusinessTasks.Accounting.AccountingYearClose', 'dorrador.BusinessTasks.Accounting.AccountingYearClose.CarryBookingProcessDebt', 50),
+  ('CarryBookingCred', 'dorrador.BusinessTasks.Accounting.AccountingYearClose', 'dorrador.BusinessTasks.Accounting.AccountingYearClose.CarryBookingProcessCred', 50)
+ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdBalances (BalanceID integer PRIMARY KEY, BalanceDesc varchar(255), BalanceType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBalancePositions (BalancePosID integer PRIMARY KEY, BalanceID integer, PositionTree varchar(255), PosIndex integer NOT NULL DEFAULT 0,
+  PosDesc varchar(255), PosSign smallint NOT NULL DEFAULT 1);
+CREATE TABLE IF NOT EXISTS tdBalancePosAccounts (BalancePosID integer, AccountFrom varchar(20), AccountTo varchar(20));
+CREATE TABLE IF NOT EXISTS tsTempBalanceResult (BalanceID integer, BalancePosID integer, MainValue numeric(19,4) NOT NULL DEFAULT 0, UserInitials varchar(50));
 
 -- ---------------------------------------------------------------------------------------------
 -- 050 OpenItems.TransferAccounting.Dtv (DATEV), 162 OpenItems.TransferAccounting.Asc (ASCII):
@@ -2840,6 +2903,47 @@ INSERT INTO tdCMSSiteGroupSites (SiteGroupID, SiteID) VALUES (331, 331);
 -- New sites and site groups of an import are numbered after the seeded ones.
 INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdCMSSites', 1000), ('tdCMSSiteGroups', 1000) ON CONFLICT (TableName) DO NOTHING;
 
+-- ---------------------------------------------------------------------------------------------
+-- 054 BusinessTasks.Accounting.AccountingImport: bank statement import batches and their records
+-- (from a CSV template, a camt.053 document or a PayPal transaction), the open items a record was
+-- matched to (OpenItemType 0 customer, 1 supplier), the recognition settings, prefixes and rules,
+-- the CSV/XML import templates.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS AccountNumber varchar(50), ADD COLUMN IF NOT EXISTS BankNumber varchar(20),
+  ADD COLUMN IF NOT EXISTS DocumentNumberTag integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ImpersonalAccountID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdBankDataS ADD COLUMN IF NOT EXISTS BankNumber varchar(20), ADD COLUMN IF NOT EXISTS BankAccountNumber varchar(50);
+CREATE TABLE IF NOT EXISTS tdBankAccountImportBatches (BankRecordBatchID integer PRIMARY KEY, UserInitials varchar(50), ImportDate timestamp,
+  BankAccountID integer, StatementName varchar(100), DocumentNumber varchar(50), StatementDate timestamp, BatchDesc varchar(50),
+  SessionID integer NOT NULL DEFAULT 0, ElctrncSeqNb numeric(19,4), CLBD numeric(19,4), PRCD numeric(19,4));
+CREATE TABLE IF NOT EXISTS tdBankAccountImportRecords (BankRecordID integer PRIMARY KEY, BankRecordBatchID integer, paypal_transaction_id varchar(50),
+  paypal_account_id varchar(24), FromName1 varchar(50), FromName2 varchar(50), FromBankAccountNumber varchar(50), FromBankNumber varchar(20),
+  FromBankIBAN varchar(34), CurrUnit varchar(10), ValuePayed numeric(19,4) NOT NULL DEFAULT 0, ValueDebit numeric(19,4) NOT NULL DEFAULT 0,
+  ValueCredit numeric(19,4) NOT NULL DEFAULT 0, BookingDate timestamp, ValutaDate timestamp, CreditDebitFlag varchar(5), TransactionCode integer,
+  RefText1 varchar(35), RefText2 varchar(35), RefText3 varchar(35), RefText4 varchar(35), RefText5 varchar(50), RefText varchar(4000), MemoText varchar(4000),
+  PaymentRefInfo varchar(100), CustomerID integer NOT NULL DEFAULT 0, SupplierID integer NOT NULL DEFAULT 0, ImpersonalAccountID integer NOT NULL DEFAULT 0,
+  TemplateID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0, BookingRecognition varchar(50), BookingTextID integer NOT NULL DEFAULT 0,
+  CostCenterID integer NOT NULL DEFAULT 0, CostObjectiveID integer NOT NULL DEFAULT 0, SessionID integer NOT NULL DEFAULT 0, Flag integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBankAccountImportRecordOpenItems (BankRecordID integer, OpenItemID integer, OpenItemType integer NOT NULL DEFAULT 0,
+  SplitValuePayed numeric(19,4) NOT NULL DEFAULT 0, CashDiscount numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdImportDetectionGeneral (PropertyName varchar(100) PRIMARY KEY, PropertyValue varchar(255));
+CREATE TABLE IF NOT EXISTS tdImportDetectionPrefixes (DetectionPrefixID integer PRIMARY KEY, DetectionPrefixType integer, DetectionPrefix varchar(50),
+  NumberDigits integer NOT NULL DEFAULT 0, Numeric smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdImportDetectionRules (ImportDetectionRuleID integer PRIMARY KEY, BankAccountID integer NOT NULL DEFAULT 0,
+  AllConditions smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdImportDetectionRuleConditions (ImportDetectionRuleID integer, DetectionConditionName varchar(100), SimpleConditionsValue varchar(255),
+  UseCondition smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdImportDetectionRuleActions (ImportDetectionRuleID integer, DetectionActionName varchar(100), SimpleActionsValue varchar(255));
+CREATE TABLE IF NOT EXISTS tdImportTemplates (TemplateID integer PRIMARY KEY);
+ALTER TABLE tdImportTemplates ADD COLUMN IF NOT EXISTS TemplateDesc varchar(100), ADD COLUMN IF NOT EXISTS ImportType varchar(50),
+  ADD COLUMN IF NOT EXISTS Seperator varchar(5), ADD COLUMN IF NOT EXISTS SeperatorField varchar(5), ADD COLUMN IF NOT EXISTS ContainsHeader smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DecimalSign varchar(5), ADD COLUMN IF NOT EXISTS TextEncoding integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ChangeSign smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
+CREATE TABLE IF NOT EXISTS tdImportTemplateFields (TemplatePosID integer PRIMARY KEY, TemplateID integer, FieldName varchar(100), OrderIndex integer);
+CREATE TABLE IF NOT EXISTS tdImportXMLTemplates (TemplateID integer PRIMARY KEY, TemplateDesc varchar(100), DefaultNamespace varchar(255));
+INSERT INTO tdImportXMLTemplates (TemplateID, TemplateDesc, DefaultNamespace) VALUES
+  (2, 'camt.053.001.02', 'urn:iso:std:iso:20022:tech:xsd:camt.053.001.02'), (3, 'camt.053.001.04', 'urn:iso:std:iso:20022:tech:xsd:camt.053.001.04')
+ON CONFLICT DO NOTHING;
+ALTER TABLE tdOrderNumberRanges ADD COLUMN IF NOT EXISTS OrderType integer NOT NULL DEFAULT 0;
 -- 162: what the ASCII transfer of a purchase invoice reads: the order type's financial kind
 -- (Fincancials 1 credit note, 2 cancellation, else invoice) and the positions' net turnover.
 ALTER TABLE tdPurchaseOrderTypes ADD COLUMN IF NOT EXISTS Fincancials integer NOT NULL DEFAULT 0;

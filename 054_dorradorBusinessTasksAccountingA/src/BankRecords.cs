@@ -14,6 +14,7 @@ using dorrador.Sys.FileObjects;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 namespace dorrador.BusinessTasks.Accounting.AccountingImport
 {
@@ -116,24 +117,24 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             DynamicObject cfg = new DynamicObject();
             foreach (XmlNode node in settings.childNodes())
             {
-                cfg[node.nodeName] = XmlFunctions.gsXMLDecode(node.text);
+                cfg.set_Prop(node.nodeName, XmlFunctions.gsXMLDecode(node.text));
             }
 
             int lTemplateID = RecordID.glGetNextRecordID(oClientInfo, "tdImportTemplates");
-            cfg["TemplateID"] = lTemplateID;
-            cfg["ImportType"] = "BankRecord";
-            cfg["CreationDate"] = DateTime.Now;
-            cfg["CreationUser"] = oClientInfo.oClientProperties.sCurrentUser;
+            cfg.set_Prop("TemplateID", lTemplateID);
+            cfg.set_Prop("ImportType", "BankRecord");
+            cfg.set_Prop("CreationDate", DateTime.Now);
+            cfg.set_Prop("CreationUser", oClientInfo.oClientProperties.sCurrentUser);
 
             string sTemplateDesc = cfg.get_sProp("TemplateDesc", "");
             if (string.IsNullOrEmpty(sTemplateDesc))
             {
                 // A description missing from the file is taken from the file name, and an existing
                 // one gets a copy suffix.
-                cfg["TemplateDesc"] = System.IO.Path.GetFileNameWithoutExtension(sFileName);
+                cfg.set_Prop("TemplateDesc", System.IO.Path.GetFileNameWithoutExtension(sFileName));
             } else
             {
-                cfg["TemplateDesc"] = sTemplateDesc + " - " + Dictionary.gsTranslate(oClientInfo, "Kopie");
+                cfg.set_Prop("TemplateDesc", sTemplateDesc + " - " + Dictionary.gsTranslate(oClientInfo, "Kopie"));
             }
 
             string sSQL = DynamicObjectTools.gsBuildInsertExpression(oClientInfo, cfg, "tdImportTemplates");
@@ -283,7 +284,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             mbFileDelete(oClientInfo, sFile);
 
             var output = new DynamicObject();
-            output["BankRecordBatchID"] = lBankRecordBatchID;
+            output.set_Prop("BankRecordBatchID", lBankRecordBatchID);
             SysEvents.gbRaiseAfterEventObject(oClientInfo, "BankRecords", "Import", "", output);
 
             return !bError;
@@ -433,8 +434,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     int lRecordID;
 
                     lRecordID = RecordID.glGetNextRecordID(oClientInfo, sBankAccountImportRecords);
-                    asLine["BankRecordID"] = lRecordID;
-                    asLine["BankRecordBatchID"] = oNewImportBatches[lStatementPeriod];
+                    asLine.set_Prop("BankRecordID", lRecordID);
+                    asLine.set_Prop("BankRecordBatchID", oNewImportBatches[lStatementPeriod]);
                     DynamicObjectTools.gbFixFieldLengths(oClientInfo, asLine, rsImportRecords);
 
                     string sSQL = DynamicObjectTools.gsBuildInsertExpression(oClientInfo, asLine, rsImportRecords, sBankAccountImportRecords, "");
@@ -452,7 +453,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 sMessage = Dictionary.gsTranslate(oClientInfo, "Fehler:") + e.Message;
             }
             var output = new DynamicObject();
-            output["CreatedBatches"] = oNewImportBatches;
+            output.set_Prop("CreatedBatches", oNewImportBatches);
             SysEvents.gbRaiseAfterEventObject(oClientInfo, "BankRecords", "XMLImport", "", output);
 
             return sMessage;
@@ -520,8 +521,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     DataMethods2.gbUpdateMemo(oClientInfo, sBankAccountImportRecords, "RefText", sbMemoText.ToString(), "BankRecordID=" + lRecordID);
 
                     var output = new DynamicObject();
-                    output["BankRecordBatchID"] = lBankRecordBatchID;
-                    output["BankRecordID"] = lRecordID;
+                    output.set_Prop("BankRecordBatchID", lBankRecordBatchID);
+                    output.set_Prop("BankRecordID", lRecordID);
                     SysEvents.gbRaiseAfterEventObject(oClientInfo, "AccountingImportBankRecords", "PayPalImport", "", output);
 
                     if (!gbScanInformation(oClientInfo, lRecordID)) return Dictionary.gsTranslate(oClientInfo, "Fehler beim Überprüfen der Daten.") + " BankRecordID = " + lRecordID;
@@ -649,8 +650,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
                 // SysEvent (Parameter Rechnungsformat, FileName und Inhalt)
                 var input = new DynamicObject();
-                input["FileName"] = sFileName;
-                input["Input"] = sXML;
+                input.set_Prop("FileName", sFileName);
+                input.set_Prop("Input", sXML);
                 SysEvents.gbRaiseAfterEventObject(oClientInfo, "AccountingImportBankRecords", "ReadFile", "", input);
                 // A ReadFile event handler may rewrite the content before it is parsed.
                 sXML = input.get_sProp("Input", "");
@@ -866,8 +867,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
                     if (asLine == null) return oImportData;
 
-                    oImportData["Rows"] = lRow;
-                    oImportData["Row" + lRow] = asLine;
+                    oImportData.set_Prop("Rows", lRow);
+                    oImportData.set_Prop("Row" + lRow, asLine);
                 }
                 catch (Exception e)
                 {
@@ -891,8 +892,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
         {
             bool Result = mbScanInformation(oClientinfo, lBankRecordID);
             DynamicObject UserEvent = new DynamicObject();
-            UserEvent["BankRecordID"] = lBankRecordID;
-            UserEvent["Return"] = Result;
+            UserEvent.set_Prop("BankRecordID", lBankRecordID);
+            UserEvent.set_Prop("Return", Result);
             SysEvents.gbRaiseAfterEventObject(oClientinfo, "BankRecords", "ScanInformation", "", UserEvent);
             return UserEvent.get_bProp("Return", false);
         }
@@ -917,7 +918,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             }
 
             DynamicObject UserEvent = new DynamicObject();
-            UserEvent["rs"] = rsImportRecords;
+            UserEvent.set_Prop("rs", rsImportRecords);
             SysEvents.gbRaiseBeforeEventObject(oClientinfo, "BankRecords", "ScanInformation", "", UserEvent);
 
             // Abbruch wenn EventGUser .Cancel gesetzt ist
@@ -1296,7 +1297,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             if (tmparry1 != null) Array.Copy(tmparry1, vLineArray, Math.Min(lArrPos, tmparry1.Length));
             vLineArray[lArrPos - 1] = oPosition.sString;
 
-            return BasicFunctions.CopyArray(vLineArray) as string[];
+            return Sys.Tools.BasicFunctions.CopyArray(vLineArray) as string[];
         }
 
         /// <summary>
@@ -1327,8 +1328,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             rsImportFields.MoveFirst();
 
             // Auffüllen für Entsprechung bei ForeignTrade
-            rsData["ValueDebit"] = 0;
-            rsData["ValueCredit"] = 0;
+            rsData.set_Prop("ValueDebit", 0);
+            rsData.set_Prop("ValueCredit", 0);
 
             int lFields = asRecord.Length;
 
@@ -1345,7 +1346,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     {
                         break;
                     }
-                    rsData[sFieldName] = asRecord[lIdx - 1];
+                    rsData.set_Prop(sFieldName, asRecord[lIdx - 1]);
                 }
 
                 switch (sFieldName)
@@ -1363,7 +1364,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     case "TransactionCode":
                         int iValue = 0;
                         if (!int.TryParse(rsData.get_sProp(sFieldName), out iValue)) oClientinfo.LogSysEvent(sFieldName + " falsch formatiert: " + rsData.get_sProp(sFieldName));
-                        rsData[sFieldName] = iValue;
+                        rsData.set_Prop(sFieldName, iValue);
                         break;
                     case "BookingDate":
                     case "ValutaDate":
@@ -1376,17 +1377,17 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                             string[] formats = { "yyyyMMdd", "ddMMyy" };
                             DateTime.TryParseExact(text, formats, CultureInfo.InvariantCulture, DateTimeStyles.None, out dt);
                         }
-                        rsData[sFieldName] = dt;
+                        rsData.set_Prop(sFieldName, dt);
                         break;
                     case "ValueDebit":
                     case "ValueCredit":
                     case "ValuePayed":
                         // The configured decimal sign is turned into the culture's decimal point
                         // before parsing. Values that cannot be parsed become 0 and are logged.
-                        if (sDecimalSign.bIsNotNullOrEmpty()) rsData[sFieldName] = msReplaceDecimalSign(oClientinfo, rsData.get_sProp(sFieldName), sDecimalSign);
+                        if (sDecimalSign.bIsNotNullOrEmpty()) rsData.set_Prop(sFieldName, msReplaceDecimalSign(oClientinfo, rsData.get_sProp(sFieldName), sDecimalSign));
                         decimal cValue = 0m;
                         if (!decimal.TryParse(rsData.get_sProp(sFieldName), out cValue)) oClientinfo.LogSysEvent(sFieldName + " falsch formatiert: " + rsData.get_sProp(sFieldName));
-                        rsData[sFieldName] = cValue;
+                        rsData.set_Prop(sFieldName, cValue);
                         break;
                 }
 
@@ -1401,21 +1402,21 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 decimal cDebit = rsData.get_cProp("ValueDebit", 0.0M);
                 decimal cCredit = rsData.get_cProp("ValueCredit", 0.0M);
                 if (cDebit > 0)
-                    rsData["ValuePayed"] = cDebit;
+                    rsData.set_Prop("ValuePayed", cDebit);
                 else if (cDebit < 0)
-                    rsData["ValuePayed"] = cDebit;
+                    rsData.set_Prop("ValuePayed", cDebit);
                 else if (cCredit > 0)
-                    rsData["ValuePayed"] = -cCredit;
+                    rsData.set_Prop("ValuePayed", -cCredit);
                 else if (cCredit < 0)
-                    rsData["ValuePayed"] = cCredit;
+                    rsData.set_Prop("ValuePayed", cCredit);
             }
 
             // Vorzeichen von ValuePayed
             if (((StringFunctions.LCase(rsData.get_sProp("CreditDebitFlag")) == "s" || rsData.get_sProp("CreditDebitFlag") == "-") && rsData.get_cProp("ValuePayed", 0) > 0))
-                rsData["ValuePayed"] = -rsData.get_cProp("ValuePayed", 0);
+                rsData.set_Prop("ValuePayed", -rsData.get_cProp("ValuePayed", 0));
 
             // Applied last, so it also flips amounts that were negated by the flag.
-            if (bChangeSign) rsData["ValuePayed"] = -rsData.get_cProp("ValuePayed", 0);
+            if (bChangeSign) rsData.set_Prop("ValuePayed", -rsData.get_cProp("ValuePayed", 0));
 
             // RefText setzen wenn nicht besetzt mit fremdwährungstext
             if (!bHasRefText)
@@ -1424,13 +1425,13 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 // separator.
                 StringBuilder oSb = new StringBuilder();
                 for (int x = 1; x <= 14; x++) oSb.Append(rsData.get_sProp("RefText" + x));
-                rsData["RefText"] = oSb.ToString();
+                rsData.set_Prop("RefText", oSb.ToString());
             }
 
             int lRecordID = RecordID.glGetNextRecordID(oClientinfo, sBankAccountImportRecords);
 
-            rsData["BankRecordID"] = lRecordID;
-            rsData["BankRecordBatchID"] = lBankRecordBatchID;
+            rsData.set_Prop("BankRecordID", lRecordID);
+            rsData.set_Prop("BankRecordBatchID", lBankRecordBatchID);
 
             string sFieldlist = string.Empty;
             string sValuelist = string.Empty;
@@ -1726,9 +1727,9 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             }
 
             DynamicObject UserEvent = new DynamicObject();
-            UserEvent["Record"] = rsRecord;
-            UserEvent["Result"] = sResult;
-            UserEvent["CustomerID"] = lCustomerID;
+            UserEvent.set_Prop("Record", rsRecord);
+            UserEvent.set_Prop("Result", sResult);
+            UserEvent.set_Prop("CustomerID", lCustomerID);
             SysEvents.gbRaiseAfterEventObject(oclientinfo, "BankRecords", "ScanCustomerNumber", "", UserEvent);
 
             return true;
@@ -1795,9 +1796,9 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             }
 
             DynamicObject UserEvent = new DynamicObject();
-            UserEvent["Record"] = rsRecord;
-            UserEvent["Result"] = sResult;
-            UserEvent["SupplierID"] = lSupplierID;
+            UserEvent.set_Prop("Record", rsRecord);
+            UserEvent.set_Prop("Result", sResult);
+            UserEvent.set_Prop("SupplierID", lSupplierID);
             SysEvents.gbRaiseAfterEventObject(oclientinfo, "BankRecords", "ScanSupplierNumber", "", UserEvent);
 
             return true;
@@ -2124,9 +2125,9 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             }
 
             DynamicObject UserEvent = new DynamicObject();
-            UserEvent["Record"] = rsRecord;
-            UserEvent["Result"] = sResult;
-            UserEvent["OpenItems"] = sOpenItems.Replace(",", ";");
+            UserEvent.set_Prop("Record", rsRecord);
+            UserEvent.set_Prop("Result", sResult);
+            UserEvent.set_Prop("OpenItems", sOpenItems.Replace(",", ";"));
             SysEvents.gbRaiseAfterEventObject(oClientinfo, "BankRecords", "ScanOrderNumberDebt", "", UserEvent);
 
             return true;
@@ -2308,9 +2309,9 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             }
 
             DynamicObject UserEvent = new DynamicObject();
-            UserEvent["Record"] = rsRecord;
-            UserEvent["Result"] = sResult;
-            UserEvent["OpenItems"] = sOpenItems.Replace(",", ";");
+            UserEvent.set_Prop("Record", rsRecord);
+            UserEvent.set_Prop("Result", sResult);
+            UserEvent.set_Prop("OpenItems", sOpenItems.Replace(",", ";"));
             SysEvents.gbRaiseAfterEventObject(oClientinfo, "BankRecords", "ScanOrderNumberCred", "", UserEvent);
 
             return true;
@@ -2825,10 +2826,10 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             if (lSessionID == 0)
             {
                 Session oSession = SessionMethods.goCreateNewSession(oClientInfo, sSessionDesc, 5);
-                oSession.oMember["BookingJournalID"] = lJournalID;
-                oSession.oMember["BookingDate"] = dtStatementDate;
-                oSession.oMember["BookingPeriod"] = lBookingPeriod;
-                oSession.oMember["ProcessType"] = (int)wfEnumProcessTypes.Manual;
+                oSession.oMember.set_Prop("BookingJournalID", lJournalID);
+                oSession.oMember.set_Prop("BookingDate", dtStatementDate);
+                oSession.oMember.set_Prop("BookingPeriod", lBookingPeriod);
+                oSession.oMember.set_Prop("ProcessType", (int)wfEnumProcessTypes.Manual);
                 if (oSession.bInsert(oClientInfo)) lSessionID = oSession.oMember.get_lProp("SessionID", 0);
                 else
                 {
@@ -2897,58 +2898,58 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     // type. An empty counter side gets the bank's impersonal account.
                     if (oSessionPos.oMember.get_lProp("CreditAccountType", 0) == 2)
                     {
-                        oSessionPos.oMember["CreditAccount"] = lCustomerID;
-                        oSessionPos.oMember["DebitAccountType"] = 1;
+                        oSessionPos.oMember.set_Prop("CreditAccount", lCustomerID);
+                        oSessionPos.oMember.set_Prop("DebitAccountType", 1);
                         // weglassen der imp Konten geht gar nicht
                         if (oSessionPos.oMember.get_lProp("DebitAccount", 0) == 0)
-                            oSessionPos.oMember["DebitAccount"] = lBankAccountsImpersonalAccountID;
+                            oSessionPos.oMember.set_Prop("DebitAccount", lBankAccountsImpersonalAccountID);
                     }
                     else if (oSessionPos.oMember.get_lProp("DebitAccountType", 0) == 2)
                     {
-                        oSessionPos.oMember["DebitAccount"] = lCustomerID;
-                        oSessionPos.oMember["CreditAccountType"] = 1;
+                        oSessionPos.oMember.set_Prop("DebitAccount", lCustomerID);
+                        oSessionPos.oMember.set_Prop("CreditAccountType", 1);
                         // weglassen der imp Konten geht gar nicht
                         if (oSessionPos.oMember.get_lProp("CreditAccount", 0) == 0)
-                            oSessionPos.oMember["CreditAccount"] = lBankAccountsImpersonalAccountID;
+                            oSessionPos.oMember.set_Prop("CreditAccount", lBankAccountsImpersonalAccountID);
                     }
                 }
                 else if (lSupplierID != 0)
                 {
                     if (oSessionPos.oMember.get_lProp("CreditAccountType", 0) == 3)
                     {
-                        oSessionPos.oMember["CreditAccount"] = lSupplierID;
-                        oSessionPos.oMember["DebitAccountType"] = 1;
+                        oSessionPos.oMember.set_Prop("CreditAccount", lSupplierID);
+                        oSessionPos.oMember.set_Prop("DebitAccountType", 1);
                         // weglassen der imp Konten geht gar nicht
                         if (oSessionPos.oMember.get_lProp("DebitAccount", 0) == 0)
-                            oSessionPos.oMember["DebitAccount"] = lBankAccountsImpersonalAccountID;
+                            oSessionPos.oMember.set_Prop("DebitAccount", lBankAccountsImpersonalAccountID);
                     }
                     else if (oSessionPos.oMember.get_lProp("DebitAccountType", 0) == 3)
                     {
-                        oSessionPos.oMember["DebitAccount"] = lSupplierID;
-                        oSessionPos.oMember["CreditAccountType"] = 1;
+                        oSessionPos.oMember.set_Prop("DebitAccount", lSupplierID);
+                        oSessionPos.oMember.set_Prop("CreditAccountType", 1);
                         // weglassen der imp Konten geht gar nicht
                         if (oSessionPos.oMember.get_lProp("CreditAccount", 0) == 0)
-                            oSessionPos.oMember["CreditAccount"] = lBankAccountsImpersonalAccountID;
+                            oSessionPos.oMember.set_Prop("CreditAccount", lBankAccountsImpersonalAccountID);
                     }
                 }
                 else
                 {
                     // bestandsconto auf debit
-                    oSessionPos.oMember["DebitAccountType"] = 1;
+                    oSessionPos.oMember.set_Prop("DebitAccountType", 1);
                     if (oSessionPos.oMember.get_lProp("DebitAccount", 0) == 0)
                     {
                         if (bNeg)
-                            oSessionPos.oMember["DebitAccount"] = lDefaultImpersonalAccountID;
+                            oSessionPos.oMember.set_Prop("DebitAccount", lDefaultImpersonalAccountID);
                         else
-                            oSessionPos.oMember["DebitAccount"] = lBankAccountsImpersonalAccountID;
+                            oSessionPos.oMember.set_Prop("DebitAccount", lBankAccountsImpersonalAccountID);
                     }
-                    oSessionPos.oMember["CreditAccountType"] = 1;
+                    oSessionPos.oMember.set_Prop("CreditAccountType", 1);
                     if (oSessionPos.oMember.get_lProp("CreditAccount", 0) == 0)
                     {
                         if (bNeg)
-                            oSessionPos.oMember["CreditAccount"] = lBankAccountsImpersonalAccountID;
+                            oSessionPos.oMember.set_Prop("CreditAccount", lBankAccountsImpersonalAccountID);
                         else
-                            oSessionPos.oMember["CreditAccount"] = lDefaultImpersonalAccountID;
+                            oSessionPos.oMember.set_Prop("CreditAccount", lDefaultImpersonalAccountID);
                     }
 
                 }
@@ -2962,42 +2963,42 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     // kreditor debitor > debit
                     if (lCustomerID != 0)
                     {
-                        oSessionPos.oMember["DebitAccountType"] = 2;
-                        oSessionPos.oMember["DebitAccount"] = lCustomerID;
+                        oSessionPos.oMember.set_Prop("DebitAccountType", 2);
+                        oSessionPos.oMember.set_Prop("DebitAccount", lCustomerID);
                     }
                     else if (lSupplierID != 0)
                     {
-                        oSessionPos.oMember["DebitAccountType"] = 3;
-                        oSessionPos.oMember["DebitAccount"] = lSupplierID;
+                        oSessionPos.oMember.set_Prop("DebitAccountType", 3);
+                        oSessionPos.oMember.set_Prop("DebitAccount", lSupplierID);
                     }
                     else
                     {
-                        oSessionPos.oMember["DebitAccountType"] = 1;
-                        oSessionPos.oMember["DebitAccount"] = lDefaultImpersonalAccountID;
+                        oSessionPos.oMember.set_Prop("DebitAccountType", 1);
+                        oSessionPos.oMember.set_Prop("DebitAccount", lDefaultImpersonalAccountID);
                     }
-                    oSessionPos.oMember["CreditAccountType"] = 1;
-                    oSessionPos.oMember["CreditAccount"] = lBankAccountsImpersonalAccountID;
+                    oSessionPos.oMember.set_Prop("CreditAccountType", 1);
+                    oSessionPos.oMember.set_Prop("CreditAccount", lBankAccountsImpersonalAccountID);
 
                 }
                 else
                 {
                     if (lCustomerID != 0)
                     {
-                        oSessionPos.oMember["CreditAccountType"] = 2;
-                        oSessionPos.oMember["CreditAccount"] = lCustomerID;
+                        oSessionPos.oMember.set_Prop("CreditAccountType", 2);
+                        oSessionPos.oMember.set_Prop("CreditAccount", lCustomerID);
                     }
                     else if (lSupplierID != 0)
                     {
-                        oSessionPos.oMember["CreditAccountType"] = 3;
-                        oSessionPos.oMember["CreditAccount"] = lSupplierID;
+                        oSessionPos.oMember.set_Prop("CreditAccountType", 3);
+                        oSessionPos.oMember.set_Prop("CreditAccount", lSupplierID);
                     }
                     else
                     {
-                        oSessionPos.oMember["CreditAccountType"] = 1;
-                        oSessionPos.oMember["CreditAccount"] = lDefaultImpersonalAccountID;
+                        oSessionPos.oMember.set_Prop("CreditAccountType", 1);
+                        oSessionPos.oMember.set_Prop("CreditAccount", lDefaultImpersonalAccountID);
                     }
-                    oSessionPos.oMember["DebitAccountType"] = 1;
-                    oSessionPos.oMember["DebitAccount"] = lBankAccountsImpersonalAccountID;
+                    oSessionPos.oMember.set_Prop("DebitAccountType", 1);
+                    oSessionPos.oMember.set_Prop("DebitAccount", lBankAccountsImpersonalAccountID);
                 }
                 oSessionPos.bInitTemplateValuesFromAccounts(oClientInfo);
             }
@@ -3009,7 +3010,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 // is set yet.
                 if (!(oSessionPos.oMember.get_lProp("CreditAccountType", 0) == 1 &&
                       oSessionPos.oMember.get_lProp("DebitAccountType", 0) == 1))
-                    oSessionPos.oMember["OpenItemType"] = 2;
+                    oSessionPos.oMember.set_Prop("OpenItemType", 2);
             }
 
             // darüber hinaus durch vorlage überschreiben lassen
@@ -3019,7 +3020,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             if (bNeg) cValuePayed = DataTypeFunctions.Abs(cValuePayed);
 
             // drin lassen, da kein template gefunden wurde und ggf. kein kunde zugeordnet werden konnte.
-            oSessionPos.oMember["BookingAmount"] = cValuePayed;
+            oSessionPos.oMember.set_Prop("BookingAmount", cValuePayed);
 
 
             // The tax key comes from the impersonal account: TaxCode first, then its suggestion.
@@ -3029,7 +3030,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 if (!string.IsNullOrEmpty(tax))
                 {
                     int taxKey = DataTypeFunctions.glCInt(tax);
-                    oSessionPos.oMember["TaxKey"] = taxKey;
+                    oSessionPos.oMember.set_Prop("TaxKey", taxKey);
                 }
             }
         }
@@ -3077,14 +3078,14 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 SessionPos oSessionPos = new SessionPos();
                 oSessionPos.bInit();
 
-                oSessionPos.oMember["UserName"] = oClientInfo.oClientProperties.sCurrentUser;
-                oSessionPos.oMember["BookingJournalID"] = lBookingJournalID;
-                oSessionPos.oMember["DocumentDate"] = dtValutaDate;
-                oSessionPos.oMember["BookingDate"] = dtBookingDate;
-                oSessionPos.oMember["BookingPeriod"] = Period.glDate2Period(oClientInfo, dtBookingDate);
-                oSessionPos.oMember["BookingMemo"] = rsRecord["reftext"].sValue + "    " + rsRecord["FromName1"].sValue;
-                oSessionPos.oMember["CurrUnit"] = sCurrUnit;
-                oSessionPos.oMember["ValutaDate"] = dtValutaDate;
+                oSessionPos.oMember.set_Prop("UserName", oClientInfo.oClientProperties.sCurrentUser);
+                oSessionPos.oMember.set_Prop("BookingJournalID", lBookingJournalID);
+                oSessionPos.oMember.set_Prop("DocumentDate", dtValutaDate);
+                oSessionPos.oMember.set_Prop("BookingDate", dtBookingDate);
+                oSessionPos.oMember.set_Prop("BookingPeriod", Period.glDate2Period(oClientInfo, dtBookingDate));
+                oSessionPos.oMember.set_Prop("BookingMemo", rsRecord["reftext"].sValue + "    " + rsRecord["FromName1"].sValue);
+                oSessionPos.oMember.set_Prop("CurrUnit", sCurrUnit);
+                oSessionPos.oMember.set_Prop("ValutaDate", dtValutaDate);
 
 
                 // Buchungstext
@@ -3113,27 +3114,27 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
                 if (!string.IsNullOrEmpty(sBookingText))
                 {
-                    oSessionPos.oMember["BookingText"] = sBookingText;
+                    oSessionPos.oMember.set_Prop("BookingText", sBookingText);
                 }
 
                 int lOpenItemType = oSessionPos.oMember.get_lProp("OpenItemType", 0);
                 // Betrag
                 decimal cAmount = oSessionPos.oMember.get_cProp("BookingAmount");
                 cAmount = Currencies.gcCurrRound(oClientInfo, cAmount, sCurrUnit);
-                oSessionPos.oMember["BookingAmount"] = cAmount;
+                oSessionPos.oMember.set_Prop("BookingAmount", cAmount);
 
                 // Betrag im internen Waehungsformat
                 string sCurrUnitInternal = Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod);
                 decimal cAmountInternal = Currencies.gcCurrConvert(oClientInfo, cAmount, dtValutaDate, sCurrUnit, 0, sCurrUnitInternal, 0, true);
-                oSessionPos.oMember["BookingAmountInternal"] = cAmountInternal;
-                oSessionPos.oMember["CurrUnitInternal"] = sCurrUnitInternal;
+                oSessionPos.oMember.set_Prop("BookingAmountInternal", cAmountInternal);
+                oSessionPos.oMember.set_Prop("CurrUnitInternal", sCurrUnitInternal);
 
                 // MwSt Betrag Berechnen
                 if (oSessionPos.oMember.get_lProp("TaxType", 0) != 0 && !string.IsNullOrEmpty(oSessionPos.oMember.get_sProp("TaxKey", "")))
                 {
                     int lTaxKey = oSessionPos.oMember.get_lProp("TaxKey", 0);
-                    oSessionPos.oMember["TaxAmount"] = Currencies.gcCurrRound(oClientInfo, Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cAmount, false), sCurrUnit);
-                    oSessionPos.oMember["TaxAmountInternal"] = Currencies.gcCurrRound(oClientInfo, Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cAmountInternal, false), sCurrUnitInternal);
+                    oSessionPos.oMember.set_Prop("TaxAmount", Currencies.gcCurrRound(oClientInfo, Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cAmount, false), sCurrUnit));
+                    oSessionPos.oMember.set_Prop("TaxAmountInternal", Currencies.gcCurrRound(oClientInfo, Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cAmountInternal, false), sCurrUnitInternal));
                 }
 
                 // Kostenstelle / Kostenträger
@@ -3338,10 +3339,10 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                                         {
                                             SessionPosOpenItem oOpenItem = new SessionPosOpenItem();
                                             oOpenItem.bInitCreation(oClientInfo, oSessionPos);
-                                            oOpenItem.oMember["OpenItemNumber"] = rsOpenItems["OpenItemNr"].sValue;
-                                            oOpenItem.oMember["SetCompleted"] = bWriteoffTolerance;
-                                            oOpenItem.oMember["PayedAmount"] = Currencies.gcCurrRound(oClientInfo, cValue, sCurrUnit);
-                                            oOpenItem.oMember["CashDiscount"] = Currencies.gcCurrRound(oClientInfo, cCashDiscount, sCurrUnit);
+                                            oOpenItem.oMember.set_Prop("OpenItemNumber", rsOpenItems["OpenItemNr"].sValue);
+                                            oOpenItem.oMember.set_Prop("SetCompleted", bWriteoffTolerance);
+                                            oOpenItem.oMember.set_Prop("PayedAmount", Currencies.gcCurrRound(oClientInfo, cValue, sCurrUnit));
+                                            oOpenItem.oMember.set_Prop("CashDiscount", Currencies.gcCurrRound(oClientInfo, cCashDiscount, sCurrUnit));
                                             oSessionPos.oOpenItems.bAdd(oOpenItem);
                                         }
                                     }
@@ -3369,8 +3370,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                                 {
                                     if (bNoPartialPayment)
                                     {
-                                        oSessionPos.oMember["PosState"] = 2;
-                                        oSessionPos.oMember["PosStateText"] = "OP nicht vollständig ausgeglichen.";
+                                        oSessionPos.oMember.set_Prop("PosState", 2);
+                                        oSessionPos.oMember.set_Prop("PosStateText", "OP nicht vollständig ausgeglichen.");
                                     }
                                 }
                             }
@@ -3395,8 +3396,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                                         cTmp += cRestToPay;
                                         SessionPosOpenItem oOpenItem = new SessionPosOpenItem();
                                         oOpenItem.bInitCreation(oClientInfo, oSessionPos);
-                                        oOpenItem.oMember["OpenItemNumber"] = rsOpenItems["OpenItemNr"].sValue;
-                                        oOpenItem.oMember["PayedAmount"] = cRestToPay;
+                                        oOpenItem.oMember.set_Prop("OpenItemNumber", rsOpenItems["OpenItemNr"].sValue);
+                                        oOpenItem.oMember.set_Prop("PayedAmount", cRestToPay);
                                         oSessionPos.oOpenItems.bAdd(oOpenItem);
                                     }
 
@@ -3411,7 +3412,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     }
                 }
 
-                oSessionPos.oMember["DocumentNumber"] = StringFunctions.Left(sDocumentNumber, 50);
+                oSessionPos.oMember.set_Prop("DocumentNumber", StringFunctions.Left(sDocumentNumber, 50));
                 // With this option the document number becomes the settled open item numbers
                 // joined by ';', cut to 50 characters.
                 if (bOPAsDocumentNumber && oSessionPos.oOpenItems.lCount() > 0)
@@ -3429,7 +3430,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                         sNumber = sNumber.Substring(1);
                         if (!string.IsNullOrEmpty(sNumber))
                         {
-                            oSessionPos.oMember["DocumentNumber"] = StringFunctions.Left(sNumber, 50);
+                            oSessionPos.oMember.set_Prop("DocumentNumber", StringFunctions.Left(sNumber, 50));
                         }
                     }
                 }
@@ -3437,8 +3438,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 // Flagging // markiert werden, wenn die Datei doppelt eingelesen wird
                 if (rsRecord["Flag"].lValue == (int)wfEnumFlags.Error)
                 {
-                    oSessionPos.oMember["PosState"] = 2;
-                    oSessionPos.oMember["PosStateText"] = "Manuell gekennzeichnet.";
+                    oSessionPos.oMember.set_Prop("PosState", 2);
+                    oSessionPos.oMember.set_Prop("PosStateText", "Manuell gekennzeichnet.");
                 }
 
                 // sobald Buchungssätze an PosID gekoppelt sind ist sessionID zweitrangig
@@ -3475,8 +3476,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 dtValutaDate = dtBookingDate;
             }
 
-            oOpenItem.oMember["ValutaDate"] = dtValutaDate;
-            oOpenItem.oMember["OpenItemNumber"] = rsOpenItems["OpenItemNr"].sValue;
+            oOpenItem.oMember.set_Prop("ValutaDate", dtValutaDate);
+            oOpenItem.oMember.set_Prop("OpenItemNumber", rsOpenItems["OpenItemNr"].sValue);
             decimal cSumInvoiced = rsOpenItems["SumInvoiced"].cValue;
             decimal cSumCashDiscount = rsOpenItems["SumCashDiscount"].cValue;
             decimal cSumPayed = rsOpenItems["SumPayed"].cValue;
@@ -3503,20 +3504,20 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             switch (lOpenItemType)
             {
                 case 1:
-                    oOpenItem.oMember["InvoicedAmount"] = cBookinAmount;
-                    oOpenItem.oMember["CashDiscount"] = (cCashDiscount);
+                    oOpenItem.oMember.set_Prop("InvoicedAmount", cBookinAmount);
+                    oOpenItem.oMember.set_Prop("CashDiscount", (cCashDiscount));
                     break;
                 case 3:
-                    oOpenItem.oMember["InvoicedAmount"] = -cBookinAmount;
-                    oOpenItem.oMember["CashDiscount"] = (-cCashDiscount);
+                    oOpenItem.oMember.set_Prop("InvoicedAmount", -cBookinAmount);
+                    oOpenItem.oMember.set_Prop("CashDiscount", (-cCashDiscount));
                     break;
                 case 2:
-                    oOpenItem.oMember["PayedAmount"] = cBookinAmount;
-                    oOpenItem.oMember["CashDiscount"] = (cCashDiscount);
+                    oOpenItem.oMember.set_Prop("PayedAmount", cBookinAmount);
+                    oOpenItem.oMember.set_Prop("CashDiscount", (cCashDiscount));
                     break;
                 case 4:
-                    oOpenItem.oMember["PayedAmount"] = -cBookinAmount;
-                    oOpenItem.oMember["CashDiscount"] = (-cCashDiscount);
+                    oOpenItem.oMember.set_Prop("PayedAmount", -cBookinAmount);
+                    oOpenItem.oMember.set_Prop("CashDiscount", (-cCashDiscount));
                     break;
             }
 
@@ -3547,24 +3548,24 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             switch (lOpenItemType)
             {
                 case 1:
-                    oOpenItem.oMember["InvoicedAmount"] = oSessionPos.oMember.get_cProp("BookingAmount", 0);
-                    oOpenItem.oMember["InvoicedAmountInternal"] = oSessionPos.oMember.get_cProp("BookingAmountInternal", 0);
+                    oOpenItem.oMember.set_Prop("InvoicedAmount", oSessionPos.oMember.get_cProp("BookingAmount", 0));
+                    oOpenItem.oMember.set_Prop("InvoicedAmountInternal", oSessionPos.oMember.get_cProp("BookingAmountInternal", 0));
                     break;
                 case 3:
-                    oOpenItem.oMember["InvoicedAmount"] = -oSessionPos.oMember.get_cProp("BookingAmount", 0);
-                    oOpenItem.oMember["InvoicedAmountInternal"] = -oSessionPos.oMember.get_cProp("BookingAmountInternal", 0);
+                    oOpenItem.oMember.set_Prop("InvoicedAmount", -oSessionPos.oMember.get_cProp("BookingAmount", 0));
+                    oOpenItem.oMember.set_Prop("InvoicedAmountInternal", -oSessionPos.oMember.get_cProp("BookingAmountInternal", 0));
                     break;
                 case 2:
-                    oOpenItem.oMember["PayedAmount"] = oSessionPos.oMember.get_cProp("BookingAmount", 0);
-                    oOpenItem.oMember["PayedAmountInternal"] = oSessionPos.oMember.get_cProp("BookingAmountInternal", 0);
+                    oOpenItem.oMember.set_Prop("PayedAmount", oSessionPos.oMember.get_cProp("BookingAmount", 0));
+                    oOpenItem.oMember.set_Prop("PayedAmountInternal", oSessionPos.oMember.get_cProp("BookingAmountInternal", 0));
                     break;
                 case 4:
-                    oOpenItem.oMember["PayedAmount"] = -oSessionPos.oMember.get_cProp("BookingAmount", 0);
-                    oOpenItem.oMember["PayedAmountInternal"] = -oSessionPos.oMember.get_cProp("BookingAmountInternal", 0);
+                    oOpenItem.oMember.set_Prop("PayedAmount", -oSessionPos.oMember.get_cProp("BookingAmount", 0));
+                    oOpenItem.oMember.set_Prop("PayedAmountInternal", -oSessionPos.oMember.get_cProp("BookingAmountInternal", 0));
                     break;
             }
 
-            oOpenItem.oMember["OpenItemNumber"] = sOpenItemNumber;
+            oOpenItem.oMember.set_Prop("OpenItemNumber", sOpenItemNumber);
 
             oSessionPos.oOpenItems.bAdd(oOpenItem);
 
@@ -3580,24 +3581,24 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             switch (lOpenItemType)
             {
                 case 1:
-                    oOpenItem.oMember["InvoicedAmount"] = cAmount;
-                    oOpenItem.oMember["InvoicedAmountInternal"] = cAmountInternal;
+                    oOpenItem.oMember.set_Prop("InvoicedAmount", cAmount);
+                    oOpenItem.oMember.set_Prop("InvoicedAmountInternal", cAmountInternal);
                     break;
                 case 3:
-                    oOpenItem.oMember["InvoicedAmount"] = -cAmount;
-                    oOpenItem.oMember["InvoicedAmountInternal"] = -cAmountInternal;
+                    oOpenItem.oMember.set_Prop("InvoicedAmount", -cAmount);
+                    oOpenItem.oMember.set_Prop("InvoicedAmountInternal", -cAmountInternal);
                     break;
                 case 2:
-                    oOpenItem.oMember["PayedAmount"] = cAmount;
-                    oOpenItem.oMember["PayedAmountInternal"] = cAmountInternal;
+                    oOpenItem.oMember.set_Prop("PayedAmount", cAmount);
+                    oOpenItem.oMember.set_Prop("PayedAmountInternal", cAmountInternal);
                     break;
                 case 4:
-                    oOpenItem.oMember["PayedAmount"] = -cAmount;
-                    oOpenItem.oMember["PayedAmountInternal"] = -cAmountInternal;
+                    oOpenItem.oMember.set_Prop("PayedAmount", -cAmount);
+                    oOpenItem.oMember.set_Prop("PayedAmountInternal", -cAmountInternal);
                     break;
             }
 
-            oOpenItem.oMember["OpenItemNumber"] = sOpenItemNumber;
+            oOpenItem.oMember.set_Prop("OpenItemNumber", sOpenItemNumber);
             oSessionPos.oOpenItems.bAdd(oOpenItem);
 
             return oOpenItem;
@@ -3627,7 +3628,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             decimal cCashDiscount = 0;
             if (oOpenItemInfo.bCustomer || oOpenItemInfo.bSupplier)
             {
-                oOpenItem.oMember["OpenItemNumber"] = oOpenItemInfo.oMember.get_sProp("OpenItemNr", "");
+                oOpenItem.oMember.set_Prop("OpenItemNumber", oOpenItemInfo.oMember.get_sProp("OpenItemNr", ""));
                 string sCurrUnit = oSessionPos.oMember.get_sProp("CurrUnit", "");
                 decimal cOpenAmount = oOpenItemInfo.cGetOpenAmount(sCurrUnit);
                 if (cOpenAmount > 0)
@@ -3648,20 +3649,20 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             switch (lOpenItemType)
             {
                 case 1:
-                    oOpenItem.oMember["InvoicedAmount"] = cBookinAmount;
-                    oOpenItem.oMember["CashDiscount"] = (cCashDiscount);
+                    oOpenItem.oMember.set_Prop("InvoicedAmount", cBookinAmount);
+                    oOpenItem.oMember.set_Prop("CashDiscount", (cCashDiscount));
                     break;
                 case 3:
-                    oOpenItem.oMember["InvoicedAmount"] = -cBookinAmount;
-                    oOpenItem.oMember["CashDiscount"] = (-cCashDiscount);
+                    oOpenItem.oMember.set_Prop("InvoicedAmount", -cBookinAmount);
+                    oOpenItem.oMember.set_Prop("CashDiscount", (-cCashDiscount));
                     break;
                 case 2:
-                    oOpenItem.oMember["PayedAmount"] = cBookinAmount;
-                    oOpenItem.oMember["CashDiscount"] = (cCashDiscount);
+                    oOpenItem.oMember.set_Prop("PayedAmount", cBookinAmount);
+                    oOpenItem.oMember.set_Prop("CashDiscount", (cCashDiscount));
                     break;
                 case 4:
-                    oOpenItem.oMember["PayedAmount"] = -cBookinAmount;
-                    oOpenItem.oMember["CashDiscount"] = (-cCashDiscount);
+                    oOpenItem.oMember.set_Prop("PayedAmount", -cBookinAmount);
+                    oOpenItem.oMember.set_Prop("CashDiscount", (-cCashDiscount));
                     break;
             }
 
@@ -4077,7 +4078,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             // Without valuta and booking date, the rate of the current period is used instead of a
             // date rate.
             if (dtValutaDate == DataTypeFunctions.dtNull)
-                cValuePayed = Currencies.gcCurrConvert(oClientinfo, cValuePayed, oClientinfo.oClientProperties.lCurrentPeriod, sCurrUnit, 0.0, sCurrUnitInternal, 0.0, true);
+                cValuePayed = Currencies.gcCurrConvert(oClientinfo, cValuePayed, Period.gdtPeriod2Date(oClientinfo, oClientinfo.oClientProperties.lCurrentPeriod), sCurrUnit, 0.0, sCurrUnitInternal, 0.0, true);
             else
                 cValuePayed = Currencies.gcCurrConvert(oClientinfo, cValuePayed, dtValutaDate, sCurrUnit, 0.0, sCurrUnitInternal, 0.0, true);
 

@@ -7,6 +7,8 @@ using dorrador.BusinessTasks;
 using dorrador.BusinessTasks.Base.General;
 using dorrador.BusinessTasks.Accounting.Main;
 
+using Extensions = dorrador.Sys.Data.Extensions;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 {
     /// <summary>

@@ -5,6 +5,7 @@ using dorrador.Sys.Main;
 using dorrador.BusinessTasks.Accounting.Main;
 
 
+using Extensions = dorrador.Sys.Data.Extensions;
 namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 {
     /// <summary>
@@ -92,7 +93,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
             int lFiscalYear = oParams.get_lProp("FiscalYear");
             int lAccountCarry = oParams.get_lProp("AccountCarry");
             sCurrUnitAcc = DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdImpersonalAccounts", "AccountID=" + lAccountID);
-            dcDebBalance = Balance.gcGetAccountBalance(oClientInfo, lAccountID, wfEnumAccountTypes.wfAccountTypeImpersonal, oClientInfo.oClientProperties.lDivisionNr, dtCarryDate, ref sCurrUnitAcc);
+            dcDebBalance = Main.Balance.gcGetAccountBalance(oClientInfo, lAccountID, wfEnumAccountTypes.wfAccountTypeImpersonal, oClientInfo.oClientProperties.lDivisionNr, dtCarryDate, ref sCurrUnitAcc);
             bFCurrAcc = false;
             dcDebBalanceInternal = 0;
             if (Extensions.bIsNotNullOrEmpty(sCurrUnitAcc))
@@ -103,7 +104,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
                     bFCurrAcc = true;
             }
             if (bFCurrAcc)
-                dcDebBalanceInternal = Balance.gcGetAccountBalanceInternal(oClientInfo, lAccountID, wfEnumAccountTypes.wfAccountTypeImpersonal, oClientInfo.oClientProperties.lDivisionNr, dtCarryDate);
+                dcDebBalanceInternal = Main.Balance.gcGetAccountBalanceInternal(oClientInfo, lAccountID, wfEnumAccountTypes.wfAccountTypeImpersonal, oClientInfo.oClientProperties.lDivisionNr, dtCarryDate);
 
             if (dcDebBalance != 0 || dcDebBalanceInternal != 0)         // Buchungssatz erstellen
             {

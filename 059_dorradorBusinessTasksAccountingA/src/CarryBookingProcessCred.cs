@@ -4,6 +4,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Accounting.Main;
 
+using static dorrador.Sys.Data.PublicEnums;
 namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 {
     /// <summary>
@@ -45,22 +46,22 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
         {
             // sParams must hold at least "fiscalyear;sessionid"; fewer parts make the index lookup
             // throw.
-            string[] aParams = sParams.Split(";");
+            string[] aParams = sParams.Split(';');
             
             int lFiscalYear = aParams[0].glCInt();
-            oParams["FiscalYear"] = lFiscalYear;
-            oParams["SessionID"] = aParams[1].glCInt();
+            oParams.set_Prop("FiscalYear", lFiscalYear);
+            oParams.set_Prop("SessionID", aParams[1].glCInt());
             // get the date of the last posting period and fill fiscalyear variables
-            oParams["LastPeriod"] = DataMethods.glGetDBValue(oClientInfo, "Period", "tdPeriods",
+            oParams.set_Prop("LastPeriod", DataMethods.glGetDBValue(oClientInfo, "Period", "tdPeriods",
 						"YearEndPeriod=0  AND Period > " + lFiscalYear + "000 AND Period < " + lFiscalYear + 
-						"999 ORDER BY Period Desc", 0, wfEnumDataSources.wfDataSourceData);
+						"999 ORDER BY Period Desc", 0, wfEnumDataSources.wfDataSourceData));
             // Opening period is the next year's first period, e.g. fiscal year 2023 gives period
             // 2024001.
-            oParams["Period"] = ((lFiscalYear + 1).ToString() + "001").glCInt();
-            oParams["BookingDate"] = Period.gdtPeriod2Date(oClientInfo, oParams.lProp("Period"), true);
+            oParams.set_Prop("Period", ((lFiscalYear + 1).ToString() + "001").glCInt());
+            oParams.set_Prop("BookingDate", Period.gdtPeriod2Date(oClientInfo, oParams.get_lProp("Period"), true));
             // Balances are read as of the last non-year-end period of the closing year, so
             // year-end closing periods are left out of the carried amount.
-            oParams["CarryDate"] = Period.gdtPeriod2Date(oClientInfo, oParams.lProp("LastPeriod"), false);
+            oParams.set_Prop("CarryDate", Period.gdtPeriod2Date(oClientInfo, oParams.get_lProp("LastPeriod"), false));
             return true;
         }
 
@@ -81,21 +82,21 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 
             lSupplierID = sItemID.glCInt();
 
-            dtCarryDate = oParams.dtProp("CarryDate");
-            dtBookingDate = oParams.dtProp("BookingDate");
-            lPeriod = oParams.lProp("Period");
-            lLastPeriod = oParams.lProp("LastPeriod");
+            dtCarryDate = oParams.get_dtProp("CarryDate");
+            dtBookingDate = oParams.get_dtProp("BookingDate");
+            lPeriod = oParams.get_lProp("Period");
+            lLastPeriod = oParams.get_lProp("LastPeriod");
             // The document counter is shared with the customer process through the same client
             // value, so numbers keep running across both runs.
             lDocumentCounter = ClientValues.glGetClientValue(oClientInfo, "CarryBooking_Count", 0);
-            int lSessionID = oParams.lProp("SessionID");
-            int lFiscalYear = oParams.lProp("FiscalYear");
+            int lSessionID = oParams.get_lProp("SessionID");
+            int lFiscalYear = oParams.get_lProp("FiscalYear");
 
             lDebitAcc = ClientValues.glGetClientValue(oClientInfo, "CarryBooking_DefaultAccountCredit", 0);
             // get the balances
             sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrencyUnit", "tdSuppliers", "SupplierID=" + lSupplierID,
                                                   "", wfEnumDataSources.wfDataSourceData);
-            cAmount = Balance.gcGetAccountBalance(oClientInfo, lSupplierID, wfEnumAccountTypes.Supplier,
+            cAmount = Main.Balance.gcGetAccountBalance(oClientInfo, lSupplierID, wfEnumAccountTypes.Supplier,
                                                  oClientInfo.oClientProperties.lDivisionNr, dtCarryDate, ref sCurrUnit);
             // get the internal balance
             bFixCurrAmount = false;
@@ -108,7 +109,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
             }
             // Without foreign currency the internal amount stays 0 and FixCurrAmount is false.
             if (bFixCurrAmount)
-                cAmountInt = Balance.gcGetAccountBalanceInternal(oClientInfo, lSupplierID, wfEnumAccountTypes.Supplier,
+                cAmountInt = Main.Balance.gcGetAccountBalanceInternal(oClientInfo, lSupplierID, wfEnumAccountTypes.Supplier,
                                                  oClientInfo.oClientProperties.lDivisionNr, dtCarryDate);
             // is there something to be booked
             if (cAmount != 0)
@@ -139,36 +140,36 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
                 if (YearCloseBookTemplate != 0)
                     oDebitSessionPos.bInitTemplateValues(oClientInfo, YearCloseBookTemplate);
                 //load account info from template if the bookingtemplate is defined in GeneralProperties
-                oDebitSessionPos.oMember["DocumentNumber"] = lFiscalYear + 1 + " " + lDocumentCounter;
+                oDebitSessionPos.oMember.set_Prop("DocumentNumber", lFiscalYear + 1 + " " + lDocumentCounter);
                 // The booking amount is always positive; the sign only decides which side the
                 // supplier lands on.
                 if (cAmount > 0)
                 {
                     // Debit balance
-                    oDebitSessionPos.oMember["BookingAmount"] = cAmount;
-                    oDebitSessionPos.oMember["BookingAmountInternal"] = cAmountInt;
-                    oDebitSessionPos.oMember["DebitAccountType"] = wfEnumAccountTypes.Supplier;
-                    oDebitSessionPos.oMember["DebitAccount"] = lSupplierID;
-                    oDebitSessionPos.oMember["CreditAccountType"] = wfEnumAccountTypes.MainAccount;
-                    oDebitSessionPos.oMember["CreditAccount"] = lDebitAcc;
+                    oDebitSessionPos.oMember.set_Prop("BookingAmount", cAmount);
+                    oDebitSessionPos.oMember.set_Prop("BookingAmountInternal", cAmountInt);
+                    oDebitSessionPos.oMember.set_Prop("DebitAccountType", wfEnumAccountTypes.Supplier);
+                    oDebitSessionPos.oMember.set_Prop("DebitAccount", lSupplierID);
+                    oDebitSessionPos.oMember.set_Prop("CreditAccountType", wfEnumAccountTypes.MainAccount);
+                    oDebitSessionPos.oMember.set_Prop("CreditAccount", lDebitAcc);
                 }
                 else
                 {
                     // Credit balance
-                    oDebitSessionPos.oMember["BookingAmount"] = -1*cAmount;
-                    oDebitSessionPos.oMember["BookingAmountInternal"] = -1*cAmountInt;
-                    oDebitSessionPos.oMember["DebitAccountType"] = wfEnumAccountTypes.MainAccount;
-                    oDebitSessionPos.oMember["DebitAccount"] = lDebitAcc;
-                    oDebitSessionPos.oMember["CreditAccountType"] = wfEnumAccountTypes.Supplier;
-                    oDebitSessionPos.oMember["CreditAccount"] = lSupplierID;
+                    oDebitSessionPos.oMember.set_Prop("BookingAmount", -1*cAmount);
+                    oDebitSessionPos.oMember.set_Prop("BookingAmountInternal", -1*cAmountInt);
+                    oDebitSessionPos.oMember.set_Prop("DebitAccountType", wfEnumAccountTypes.MainAccount);
+                    oDebitSessionPos.oMember.set_Prop("DebitAccount", lDebitAcc);
+                    oDebitSessionPos.oMember.set_Prop("CreditAccountType", wfEnumAccountTypes.Supplier);
+                    oDebitSessionPos.oMember.set_Prop("CreditAccount", lSupplierID);
                 }
                 // An empty currency unit falls back to the internal currency of the closing year's
                 // last period.
                 if (sCurrUnit.bIsNullOrEmpty())
-                    oDebitSessionPos.oMember["CurrUnit"] = Currencies.gsCurrUnitInternal(oClientInfo, lLastPeriod);
+                    oDebitSessionPos.oMember.set_Prop("CurrUnit", Currencies.gsCurrUnitInternal(oClientInfo, lLastPeriod));
                 else
-                    oDebitSessionPos.oMember["CurrUnit"] = sCurrUnit;
-                oDebitSessionPos.oMember["FixCurrAmount"] = bFixCurrAmount;
+                    oDebitSessionPos.oMember.set_Prop("CurrUnit", sCurrUnit);
+                oDebitSessionPos.oMember.set_Prop("FixCurrAmount", bFixCurrAmount);
                 // Without a configured template, booking details are derived from the accounts
                 // after they are set, so this must come after the account assignments.
                 if (YearCloseBookTemplate == 0)

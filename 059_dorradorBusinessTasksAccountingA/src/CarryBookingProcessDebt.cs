@@ -4,6 +4,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Accounting.Main;
 
+using static dorrador.Sys.Data.PublicEnums;
 namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 {
     /// <summary>
@@ -45,22 +46,22 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
         {
             // sParams must hold at least "fiscalyear;sessionid"; fewer parts make the index lookup
             // throw.
-            string[] aParams = sParams.Split(";");
+            string[] aParams = sParams.Split(';');
 
             int lFiscalYear = aParams[0].glCInt();
-            oParams["FiscalYear"] = lFiscalYear;
-            oParams["SessionID"] = aParams[1].glCInt();
+            oParams.set_Prop("FiscalYear", lFiscalYear);
+            oParams.set_Prop("SessionID", aParams[1].glCInt());
             // get the date of the last posting period and fill fiscalyear variables
-            oParams["LastPeriod"] = DataMethods.glGetDBValue(oClientInfo, "Period", "tdPeriods",
+            oParams.set_Prop("LastPeriod", DataMethods.glGetDBValue(oClientInfo, "Period", "tdPeriods",
 						"YearEndPeriod=0  AND Period > " + lFiscalYear + "000 AND Period < " + lFiscalYear + 
-						"999 ORDER BY Period Desc", 0, wfEnumDataSources.wfDataSourceData);
+						"999 ORDER BY Period Desc", 0, wfEnumDataSources.wfDataSourceData));
             // Opening period is the next year's first period, e.g. fiscal year 2023 gives period
             // 2024001.
-            oParams["Period"] = ((lFiscalYear + 1).ToString() + "001").glCInt();
-            oParams["BookingDate"] = Period.gdtPeriod2Date(oClientInfo, oParams.lProp("Period"), true);
+            oParams.set_Prop("Period", ((lFiscalYear + 1).ToString() + "001").glCInt());
+            oParams.set_Prop("BookingDate", Period.gdtPeriod2Date(oClientInfo, oParams.get_lProp("Period"), true));
             // Balances are read as of the last non-year-end period of the closing year, so
             // year-end closing periods are left out of the carried amount.
-            oParams["CarryDate"] = Period.gdtPeriod2Date(oClientInfo, oParams.lProp("LastPeriod"), false);
+            oParams.set_Prop("CarryDate", Period.gdtPeriod2Date(oClientInfo, oParams.get_lProp("LastPeriod"), false));
             return true;
         }
 
@@ -81,21 +82,21 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 
             lCustomerID = sItemID.glCInt();
 
-            dtCarryDate = oParams.dtProp("CarryDate");
-            dtBookingDate = oParams.dtProp("BookingDate");
-            lPeriod = oParams.lProp("Period");
-            lLastPeriod = oParams.lProp("LastPeriod");
+            dtCarryDate = oParams.get_dtProp("CarryDate");
+            dtBookingDate = oParams.get_dtProp("BookingDate");
+            lPeriod = oParams.get_lProp("Period");
+            lLastPeriod = oParams.get_lProp("LastPeriod");
             // The document counter is shared with the supplier process through the same client
             // value, so numbers keep running across both runs.
             lDocumentCounter = ClientValues.glGetClientValue(oClientInfo, "CarryBooking_Count", 0);
-            int lSessionID = oParams.lProp("SessionID");
-            int lFiscalYear = oParams.lProp("FiscalYear");
+            int lSessionID = oParams.get_lProp("SessionID");
+            int lFiscalYear = oParams.get_lProp("FiscalYear");
 
             lCreditAcc = ClientValues.glGetClientValue(oClientInfo, "CarryBooking_DefaultAccountDebit", 0);
             // get the balances
             sCurrUnit = DataMethods.gsGetDBValue(oClientInfo, "CurrencyUnit", "tdCustomers", "CustomerID=" + lCustomerID,
                                                   "", wfEnumDataSources.wfDataSourceData);
-            cAmount = Balance.gcGetAccountBalance(oClientInfo, lCustomerID, wfEnumAccountTypes.Customer,
+            cAmount = Main.Balance.gcGetAccountBalance(oClientInfo, lCustomerID, wfEnumAccountTypes.Customer,
                                                  oClientInfo.oClientProperties.lDivisionNr, dtCarryDate, ref sCurrUnit);
             // get the internal balance
             bFixCurrAmount = false;
@@ -108,7 +109,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
             }
             // Without foreign currency the internal amount stays 0 and FixCurrAmount is false.
             if (bFixCurrAmount)
-                cAmountInt = Balance.gcGetAccountBalanceInternal(oClientInfo, lCustomerID, wfEnumAccountTypes.Customer,
+                cAmountInt = Main.Balance.gcGetAccountBalanceInternal(oClientInfo, lCustomerID, wfEnumAccountTypes.Customer,
                                                  oClientInfo.oClientProperties.lDivisionNr, dtCarryDate);
             // is there something to be booked
             if (cAmount != 0)
@@ -136,36 +137,36 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
                 if (YearCloseBookTemplate != 0)
                     oCreditSessionPos.bInitTemplateValues(oClientInfo, YearCloseBookTemplate);
                 //load account info from template if the bookingtemplate is defined in GeneralProperties
-                oCreditSessionPos.oMember["DocumentNumber"] = lFiscalYear + 1 + " " + lDocumentCounter;
+                oCreditSessionPos.oMember.set_Prop("DocumentNumber", lFiscalYear + 1 + " " + lDocumentCounter);
                 // The booking amount is always positive; the sign only decides which side the
                 // customer lands on.
                 if (cAmount > 0)
                 {
                     // Debit balance
-                    oCreditSessionPos.oMember["DebitAccountType"] = wfEnumAccountTypes.Customer;
-                    oCreditSessionPos.oMember["DebitAccount"] = lCustomerID;
-                    oCreditSessionPos.oMember["CreditAccountType"] = wfEnumAccountTypes.MainAccount;
-                    oCreditSessionPos.oMember["CreditAccount"] = lCreditAcc;
-                    oCreditSessionPos.oMember["BookingAmount"] = cAmount;
-                    oCreditSessionPos.oMember["BookingAmountInternal"] = cAmountInt;
+                    oCreditSessionPos.oMember.set_Prop("DebitAccountType", wfEnumAccountTypes.Customer);
+                    oCreditSessionPos.oMember.set_Prop("DebitAccount", lCustomerID);
+                    oCreditSessionPos.oMember.set_Prop("CreditAccountType", wfEnumAccountTypes.MainAccount);
+                    oCreditSessionPos.oMember.set_Prop("CreditAccount", lCreditAcc);
+                    oCreditSessionPos.oMember.set_Prop("BookingAmount", cAmount);
+                    oCreditSessionPos.oMember.set_Prop("BookingAmountInternal", cAmountInt);
                 }
                 else
                 {
                     // Credit balance
-                    oCreditSessionPos.oMember["DebitAccountType"] = wfEnumAccountTypes.MainAccount;
-                    oCreditSessionPos.oMember["DebitAccount"] = lCreditAcc;
-                    oCreditSessionPos.oMember["CreditAccountType"] = wfEnumAccountTypes.Customer;
-                    oCreditSessionPos.oMember["CreditAccount"] = lCustomerID;
-                    oCreditSessionPos.oMember["BookingAmount"] = -1*cAmount;
-                    oCreditSessionPos.oMember["BookingAmountInternal"] = -1*cAmountInt;
+                    oCreditSessionPos.oMember.set_Prop("DebitAccountType", wfEnumAccountTypes.MainAccount);
+                    oCreditSessionPos.oMember.set_Prop("DebitAccount", lCreditAcc);
+                    oCreditSessionPos.oMember.set_Prop("CreditAccountType", wfEnumAccountTypes.Customer);
+                    oCreditSessionPos.oMember.set_Prop("CreditAccount", lCustomerID);
+                    oCreditSessionPos.oMember.set_Prop("BookingAmount", -1*cAmount);
+                    oCreditSessionPos.oMember.set_Prop("BookingAmountInternal", -1*cAmountInt);
                 }
                 // An empty currency unit falls back to the internal currency of the closing year's
                 // last period.
                 if (sCurrUnit.bIsNullOrEmpty())
-                    oCreditSessionPos.oMember["CurrUnit"] = Currencies.gsCurrUnitInternal(oClientInfo, lLastPeriod);
+                    oCreditSessionPos.oMember.set_Prop("CurrUnit", Currencies.gsCurrUnitInternal(oClientInfo, lLastPeriod));
                 else
-                    oCreditSessionPos.oMember["CurrUnit"] = sCurrUnit;
-                oCreditSessionPos.oMember["FixCurrAmount"] = bFixCurrAmount;
+                    oCreditSessionPos.oMember.set_Prop("CurrUnit", sCurrUnit);
+                oCreditSessionPos.oMember.set_Prop("FixCurrAmount", bFixCurrAmount);
                 // Without a configured template, booking details are derived from the accounts
                 // after they are set, so this must come after the account assignments.
                 if (YearCloseBookTemplate == 0)

@@ -5,6 +5,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 {
 	public class FunctionsCheck
@@ -308,7 +309,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 			// The calculation starts at sequence 001 of the year; e.g. 2023 gives "2023001".
 			otElement.set_Prop("MainPeriodFrom", lFiscalYear + "001");
 			otElement.set_Prop("MainPeriodTo", lMainPeriodMax);
-			otElement.set_Prop("BalanceValueType", BusinessTasks.Accounting.Balance.wfEnumBalanceValueType.wfEnumBalanceValueTypeValue);
+			otElement.set_Prop("BalanceValueType", BusinessTasks.Accounting.Balance.wfEnumBalanceValueType.wfEnumBalanceValueTypeBalance);
 
 			if (!BusinessTasks.Accounting.Balance.BalanceFunctions.gbCalculationBalance(oclientinfo, lBalanceIDt, otElement))
 			{
@@ -339,8 +340,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 						"tsTempBalanceResult.BalanceID=" + lBalanceIDt + " AND PositionTree = '0001.0002.' " + " AND UserInitials = " + oclientinfo.oClientProperties.sCurrentUser.gs2Sql() + " order by PosIndex desc"
 						, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-			cMainValuet = DataTypeFunctions.gcRound(cMainValuet, 2, DataTypeFunctions.wfEnumRoundMode.cHalfAway);
-			cPassivet = DataTypeFunctions.gcRound(cPassivet, 2, DataTypeFunctions.wfEnumRoundMode.cHalfAway);
+			cMainValuet = DataTypeFunctions.gcRound(cMainValuet, 2, DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness);
+			cPassivet = DataTypeFunctions.gcRound(cPassivet, 2, DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness);
 			// Both sides are rounded to 2 decimals half away from zero before comparing, so
 			// differences below one cent do not count as unbalanced; e.g. 1000.004 and 999.996
 			// both become 1000.00.
