@@ -60,5 +60,6 @@ public class RemindersTests
         // The handler is joined as the after-event of the SmartReports data source (tsSysEvents).
         Assert.True(SysEvents.gbRaiseAfterEventObject(oClientInfo, "SmartReports", "LoadDataSource", "3;wfReminder", oParam));
         Assert.Equal("Bitte zahlen Sie binnen 10 Tagen.", rs["Prolog"].sValue);
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdReminderResults WHERE ReminderID=11301");
     }
 }
