@@ -3008,3 +3008,73 @@ INSERT INTO tsTasks (TaskID, TaskDesc, TaskType, TaskDate, TaskDueDate, Resource
 INSERT INTO tdResourceAllocation (AllocationID, AllocationPlanID, ResourceID, AllocFrom, AllocTo, AllocDesc) VALUES
   (3651, 3651, 3651, '2026-03-10 10:00', '2026-03-10 11:00', 'Kundentermin') ON CONFLICT (AllocationID) DO NOTHING;
 
+-- ---------------------------------------------------------------------------------------------
+-- 089 BusinessTasks.Base.ExchangeConnector: the Exchange connections (one per mailbox and data
+-- kind: Addresses, Calendar, Task), which ERP record is which Exchange item, the deletes still
+-- to be sent, the addresses and contacts as the sync reads them (VwExchangeAddresses), and the
+-- timer service that runs the sync (TimerService / Timer, after 091's and 036's).
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS TdExchangeConnections (ExchangeConnectionID integer PRIMARY KEY, ConnectionDesc varchar(255),
+  Mailaddress varchar(255), Loginname varchar(255), LoginPassword varchar(255), OwnerUserInitial varchar(50),
+  InActive smallint NOT NULL DEFAULT 0, CreationDate timestamp, CreationUser varchar(50), SyncDataType varchar(20),
+  SyncDirection integer NOT NULL DEFAULT 0, AddressSyncFromDorrador varchar(20), CalendarExchangeFolderID varchar(500),
+  ResourceID integer NOT NULL DEFAULT 0, TransferPreviousItems smallint NOT NULL DEFAULT 0, LogInfo smallint NOT NULL DEFAULT 0,
+  TransferIsRunning smallint NOT NULL DEFAULT 0, LastTransferStart timestamp, LastSyncDate timestamp, SyncState text, LastDays integer);
+CREATE TABLE IF NOT EXISTS TdExchangeRecordItems (ExchangeRecordItemID integer PRIMARY KEY, ExchangeConnectionID integer,
+  EntityID integer, RecordID integer, ExchangeItemID varchar(500), LastSyncDate timestamp);
+CREATE TABLE IF NOT EXISTS TdExchangePendingDeletes (PendingDeleteItemID integer PRIMARY KEY, DeletedExchangeItemID varchar(500),
+  Entity varchar(20), ExchangeConnectionID integer);
+CREATE TABLE IF NOT EXISTS TdExchangeFolders (DomainName varchar(255), isPublic smallint NOT NULL DEFAULT 0, FolderType varchar(20),
+  FolderID varchar(500), PublicFolderName varchar(255));
+CREATE TABLE IF NOT EXISTS tdAddressUserSettings (AddressID integer, UserInitials varchar(50), IsMyFavorit smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (AddressID, UserInitials));
+CREATE TABLE IF NOT EXISTS tdContactUserSettings (ContactID integer, UserInitials varchar(50), IsMyFavorite smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (ContactID, UserInitials));
+CREATE TABLE IF NOT EXISTS tdContactDepartments (ContactDepartmentName varchar(10) PRIMARY KEY, ContactDepartmentDesc varchar(50));
+CREATE TABLE IF NOT EXISTS tdContactPositions (ContactPositionName varchar(10) PRIMARY KEY, ContactPositionDesc varchar(50));
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50),
+  ADD COLUMN IF NOT EXISTS PhoneNr2 varchar(50), ADD COLUMN IF NOT EXISTS Department varchar(10), ADD COLUMN IF NOT EXISTS Position varchar(10),
+  ADD COLUMN IF NOT EXISTS IsFavorite smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ImportedFromExchangeConnectionID integer;
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50),
+  ADD COLUMN IF NOT EXISTS Position varchar(10), ADD COLUMN IF NOT EXISTS BirthDate timestamp, ADD COLUMN IF NOT EXISTS PhoneNrPrivate varchar(50),
+  ADD COLUMN IF NOT EXISTS MobilePhonePrivate varchar(50), ADD COLUMN IF NOT EXISTS FaxNrPrivate varchar(50),
+  ADD COLUMN IF NOT EXISTS EMailPrivate varchar(255), ADD COLUMN IF NOT EXISTS MemoText text, ADD COLUMN IF NOT EXISTS CompanyState varchar(50),
+  ADD COLUMN IF NOT EXISTS ImportedFromExchangeConnectionID integer;
+ALTER TABLE tsTasks ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS TaskLocation varchar(100),
+  ADD COLUMN IF NOT EXISTS ReminderDate timestamp, ADD COLUMN IF NOT EXISTS TaskSeriesID integer, ADD COLUMN IF NOT EXISTS TaskCycle integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ImportedFromExchangeConnectionID integer;
+-- One row per address (ContactID 0) and one per contact with its address.
+CREATE OR REPLACE VIEW VwExchangeAddresses AS
+SELECT a.AddressID, COALESCE(c.ContactID, 0) AS ContactID, a.InActive AS AddressInActive, a.IsFavorite AS AddressIsFavorite,
+  a.CreationDate AS AddressCreationDate, a.ChangeDate AS AddressChangeDate, a.AddrTitle AS AddressAddrTitle, a.Matchcode AS AddressMatchcode,
+  a.Name1 AS AddressName1, ad.ContactDepartmentDesc AS AddressDepartmentDesc, ap.ContactPositionDesc AS AddressPositionDesc,
+  a.PhoneNr AS AddressPhoneNr, a.PhoneNr2 AS AddressPhoneNr2, a.FaxNr AS AddressFaxNr, a.MobilePhone AS AddressMobilePhone,
+  a.EMail AS AddressEmail, a.Homepage AS AddressHomepage, a.Street AS AddressStreet, a.PostalCode AS AddressPostalCode,
+  a.City AS AddressCity, a.Country AS AddressCountry, a.MemoText AS AddressMemoText,
+  c.InActive AS ContactInActive, c.CreationDate AS ContactCreationDate, c.ChangeDate AS ContactChangeDate, c.AddrTitle AS ContactAddrTitle,
+  c.Matchcode AS ContactMatchcode, c.LastName AS ContactLastName, c.FirstName AS ContactFirstName, c.BirthDate AS ContactBirthDate,
+  cd.ContactDepartmentDesc AS ContactDepartmentDesc, cp.ContactPositionDesc AS ContactPositionDesc, c.PhoneNr AS ContactPhoneNr,
+  c.PhoneNrPrivate AS ContactPhoneNrPrivate, c.MobilePhone AS ContactMobilePhone, c.MobilePhonePrivate AS ContactMobilePhonePrivate,
+  c.FaxNr AS ContactFaxNr, c.FaxNrPrivate AS ContactFaxNrPrivate, c.EMail AS ContactEmail, c.EMailPrivate AS ContactEMailPrivate,
+  c.CompanyStreet AS ContactStreet, c.CompanyPostalCode AS ContactPostalCode, c.CompanyCity AS ContactCity, c.CompanyCountry AS ContactCountry,
+  c.Street AS ContactPrivateStreet, c.PostalCode AS ContactPrivatePostalCode, c.City AS ContactPrivateCity, c.Country AS ContactPrivateCountry,
+  c.MemoText AS ContactMemoText
+FROM tdAddresses a
+  LEFT JOIN (SELECT ContactID, AddressID FROM tdContacts UNION ALL SELECT NULL, AddressID FROM tdAddresses) ac ON ac.AddressID = a.AddressID
+  LEFT JOIN tdContacts c ON c.ContactID = ac.ContactID
+  LEFT JOIN tdContactDepartments ad ON ad.ContactDepartmentName = a.Department
+  LEFT JOIN tdContactPositions ap ON ap.ContactPositionName = a.Position
+  LEFT JOIN tdContactDepartments cd ON cd.ContactDepartmentName = c.Department
+  LEFT JOIN tdContactPositions cp ON cp.ContactPositionName = c.Position;
+-- The timer's session: the administrator's, as a login leaves it with today's booking date (the
+-- calendar sync takes the appointments of the last LastDays days before it).
+INSERT INTO tsClients (ClientID, FirstAccess, LastAccess, UserInitials, ClientInfo)
+SELECT 'wf00000000-0000-0000-0000-000000000089', LOCALTIMESTAMP, LOCALTIMESTAMP, 'ADM',
+       concat_ws(chr(9), c, c, c, '1', to_char(CURRENT_DATE, 'YYYYMMDD'), '0', 'ADM', 'DE', '2', '0', '70', '', '')
+FROM (SELECT 'Provider=SQLOLEDB;Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise' AS c) s;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('TimerService', 'Timer', 1, 3, 3, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.ExchangeConnectorTimerService')
+ON CONFLICT DO NOTHING;
+
+-- 035 BusinessTasks.Base.MailProvider.Ews: the folders it makes for an Exchange mailbox carry a description.
+ALTER TABLE tdMailFolders ADD COLUMN IF NOT EXISTS MailFolderDesc varchar(255);

@@ -1,6 +1,6 @@
 using dorrador.BusinessTasks.Base.MailTools;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Email;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;

@@ -98,7 +98,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     // The mail is sent over EWS only if an active folder exists whose SendWithEWS
                     // is -1 and whose User equals this folder's User. Otherwise the general mail
                     // client is used.
-                    if (DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdMailFolders f INNER JOIN tdMailFolderProperties p ON f.MailFolderID=p.MailFolderID AND p.PropertyName='SendWithEWS' AND p.PropertyValue='-1' INNER JOIN tdMailFolderProperties p2 ON f.MailFolderID = p2.MailFolderID AND p2.PropertyName='User' AND p2.PropertyValue=@EMail", "f.InActive=0", new QueryParams("EMail", oFolderProps.get_sProp("User", "")), PublicEnums.wfEnumDataSources.wfDataSourceData))
+                    if (DataMethods.gbDBExistsPQ(oClientInfo, "1", "tdMailFolders f INNER JOIN tdMailFolderProperties p ON f.MailFolderID=p.MailFolderID AND p.PropertyName='SendWithEWS' AND p.PropertyValue='-1' INNER JOIN tdMailFolderProperties p2 ON f.MailFolderID = p2.MailFolderID AND p2.PropertyName='User' AND p2.PropertyValue=@EMail", "f.InActive=0", new QueryParams("EMail", oFolderProps.get_sProp("User", "")), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
                     {
                         oEwsHandler.mSendMessage(oFolderProps.get_sProp("User", ""), email,
                                                             Dictionary.gsTranslate(oClientInfo, "Test Postfachkonfiguration"),

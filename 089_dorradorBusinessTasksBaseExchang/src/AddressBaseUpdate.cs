@@ -4,9 +4,8 @@ using System.Linq;
 using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
 //
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.Messages;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 //

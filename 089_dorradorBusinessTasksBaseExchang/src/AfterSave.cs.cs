@@ -3,9 +3,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks;
-using dorrador.BusinessTasks.Base.Misc;
 using dorrador.BusinessTasks.Base.General;
-using dorrador.BusinessTasks.Base.Connector;
 
 namespace dorrador.BusinessTasks.Base.ExchangeConnector
 {
@@ -54,7 +52,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
             // Leaving out the "NoChangeDateUpdate" property counts as false, so the change date is
             // stamped by default; a task sets it to true to keep its stored date.
             if (!oTask.oMember.get_bProp("NoChangeDateUpdate", false))
-                DataMethods2.glDBUpdate(oClientInfo, "tsTasks", "ChangeDate=" + DataTools.gsDateTime2Sql(DateTime.Now), "TaskID=" + oTask.lTaskID);
+                DataMethods2.glDBUpdate(oClientInfo, "tsTasks", "ChangeDate=" + DataTools.gsDateTime2Sql(DateTime.Now), "TaskID=" + oTask.oMember.get_lProp("TaskID", 0));
         }
 
         #endregion

@@ -2,9 +2,8 @@ using System;
 using System.Linq;
 //
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
-using dorrador.Sys.Messages;
 using dorrador.Sys.Tools;
 //
 using dorrador.BusinessTasks.Base.ExchangeConnector;

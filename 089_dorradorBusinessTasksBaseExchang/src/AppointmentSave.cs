@@ -23,10 +23,10 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
         int lID = sParams.glCInt();
         Appointment oAppointment = (Appointment)oParam;
 
-        if (oAppointment.oMember.lProp(Appointment.PropertyKeys.TaskSeriesID) > 0 && lID > 0)
+        if (oAppointment.oMember.get_lProp("TaskSeriesID", 0) > 0 && lID > 0)
         {
 
-          int lTaskSeriesID = oAppointment.oMember.lProp(Appointment.PropertyKeys.TaskSeriesID);
+          int lTaskSeriesID = oAppointment.oMember.get_lProp("TaskSeriesID", 0);
           if (lTaskSeriesID > 0)
           {
             int lTaskID = DataMethods.glGetDBValue(oClientInfo, "TaskID", "tsTaskSeries", "TaskSeriesID=" + lTaskSeriesID, 0);
@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
       {
         int lID = sParams.glCInt();
         Appointment oAppointment = (Appointment)oParam;
-		if (oAppointment.PropertyBag.bProp("NoChangeDateUpdate", false))
+		if (oAppointment.oMember.get_bProp("NoChangeDateUpdate", false))
 		{
 			// Bei diesem Appointment soll das ChangeDate nicht geändert werden (z.B. bei Magic). Damit ClientChange nicht triggert
 		}

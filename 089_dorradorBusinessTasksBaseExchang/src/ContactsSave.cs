@@ -27,8 +27,8 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
         int lAddressID = sParams.glCInt();
         if (lAddressID > 0)
         {
-          string sXMLOrgValues = ((DynamicObject)oParam)["XMLOrgValues", ""];
-          string sXMLNewValues = ((DynamicObject)oParam)["XMLNewValues", ""];
+          string sXMLOrgValues = ((DynamicObject)oParam).get_sProp("XMLOrgValues", "");
+          string sXMLNewValues = ((DynamicObject)oParam).get_sProp("XMLNewValues", "");
           string sOldMyFavorit = XmlFunctions.gsGetXMLText(sXMLOrgValues, "MyFavorite", "");
           string sNewMyFavorit = XmlFunctions.gsGetXMLText(sXMLNewValues, "chkMyFavorite", "");
           if ((sNewMyFavorit != sOldMyFavorit) && sNewMyFavorit.bIsNullOrEmpty())

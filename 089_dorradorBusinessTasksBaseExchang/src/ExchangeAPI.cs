@@ -4,8 +4,6 @@ using System.Linq;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
-using dorrador.BusinessTasks.Base.Addresses;
-using dorrador.Controls;
 using Microsoft.Exchange.WebServices.Data;
 using System.Net;
 using dorrador.Sys.Xml;

@@ -2,13 +2,8 @@ using System;
 using System.Windows.Forms;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
-using dorrador.BusinessTasks.Base.Exchange;
 using dorrador.BusinessTasks.Base.General;
-using dorrador.Sys.Data.Definitions;
-using dorrador.Sys.Update;
 using dorrador.Sys.Main;
-using dorrador.BusinessTasks.Base.Misc;
-using dorrador.Sys.Tools.Search;
 
 using Microsoft.Exchange.WebServices.Data;
 

@@ -1,4 +1,3 @@
-using dorrador.Classes;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;

@@ -1,7 +1,6 @@
 using System;
 using System.Threading.Tasks;
 
-using dorrador.Classes;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
@@ -53,7 +52,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
               #region ... auf Verbindungen testen und überspringen falls inaktiv ist
               bool bOwnerUserInActive = DataMethods.gbGetDBValue(oClientInfo, "InActive", "tsUsers", "UserName=" + sOwnerUserInitial.gs2Sql(), false);
               if (!bOwnerUserInActive)
-                bOwnerUserInActive = !DataMethods.gbDBExists(oClientInfo, "DatabaseName", "tsUserDatabases", "UserID=" + sOwnerUserInitial.gs2Sql() + " AND DatabaseName=" + sDBname.gs2Sql(), PublicEnums.wfEnumDataSources.wfDataSourceData );
+                bOwnerUserInActive = !DataMethods.gbDBExists(oClientInfo, "DatabaseName", "tsUserDatabases", "UserID=" + sOwnerUserInitial.gs2Sql() + " AND DatabaseName=" + sDBname.gs2Sql(), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData );
               #endregion
               if (!bOwnerUserInActive)
               {

@@ -1,7 +1,6 @@
 using Microsoft.Exchange.WebServices.Data;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
-using dorrador.Sys.Exceptions;
 
 namespace dorrador.BusinessTasks.Base.ExchangeConnector
 {

@@ -1,12 +1,9 @@
 using System.Collections.Generic;
 using dorrador.Sys.Data;
-using dorrador.Sys.Exceptions;
-using dorrador.Sys.SqlClient;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Main;
 
 using dorrador.Sys.Tools;
-using dorrador.UpdateCommand;
 
 namespace dorrador.BusinessTasks.Base.ExchangeConnector
 {

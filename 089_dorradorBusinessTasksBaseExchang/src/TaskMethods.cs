@@ -6,7 +6,7 @@ using dorrador.BusinessTasks.Base.General;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using Microsoft.Exchange.WebServices.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using Task = Microsoft.Exchange.WebServices.Data.Task;
 
 
@@ -540,8 +540,8 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
                 else oTask.oMember.set_Prop("TaskDueDate", DateTime.Now);
 
                 // Done state follows IsComplete rather than Status.
-                if (oExchangeTask.IsComplete) oTask.gbSetTaskDone();
-                else oTask.gbSetTaskNotDone();
+                if (oExchangeTask.IsComplete) oTask.oMember.set_Prop("TaskDone", -1);
+                else oTask.oMember.set_Prop("TaskDone", 0);
 
 
 

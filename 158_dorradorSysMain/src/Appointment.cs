@@ -110,7 +110,7 @@ namespace dorrador.BusinessTasks.Base.General
                     oParams.AddParam("PlanID", lPlanID);
                     oParams.AddParamDateTime("AllocFrom", dtFrom);
                     oParams.AddParamDateTime("AllocTo", dtTo);
-                    oParams.AddParam("AllocDesc", oMember.get_sProp("TaskDesc", ""));
+                    oParams.AddParam("AllocDesc", oResource.sAllocationDesc ?? oMember.get_sProp("TaskDesc", ""));
                     DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdResourceAllocation(AllocationID,ResourceID,AllocationPlanID,AllocFrom,AllocTo,AllocDesc) " +
                         "VALUES(@AllocationID,@ResourceID,@PlanID,@AllocFrom,@AllocTo,@AllocDesc)", oParams);
                 }
@@ -125,6 +125,7 @@ namespace dorrador.BusinessTasks.Base.General
     public class AppointmentResource
     {
         public int lResourceID;
+        public string sAllocationDesc;
     }
 
     public class AppointmentResources : List<AppointmentResource>

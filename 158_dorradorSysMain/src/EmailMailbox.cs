@@ -36,6 +36,11 @@ namespace dorrador.Sys.Email
         System.Collections.Generic.List<string> goGetImapSubFolders(ClientInfo oClientInfo, int lBaseFolderID, string sFolderName);
     }
 
+    /// <summary>A provider that keeps a folder in step with an Exchange mailbox (EWS); no member is called through it.</summary>
+    public interface IMailFolderEws
+    {
+    }
+
     /// <summary>A mail rule's condition (tsMailRuleConditionDefs names the class).</summary>
     public interface IMailRuleCondition
     {

@@ -4,7 +4,7 @@ using dorrador.Sys.Xml;
 
 namespace dorrador.Sys.Main
 {
-    public enum wfEnumEntityDescType { wfEnumEntityDescDefault = 0 }
+    public enum wfEnumEntityDescType { wfEnumEntityDescDefault = 0, enumEntityDescType_Main = 0, wfECEDT_Short = 0 }
 
     /// <summary>
     /// The program's entities (Customers, Products, SalesOrders ...) as tsEntities describes them:

@@ -8,7 +8,9 @@ namespace dorrador.Sys.Main
         public enum wfEnumPageSize
         {
             wfPageSizeBrowser = 1,
-            wfPageSizeReporting = 2
+            wfPageSizeReporting = 2,
+            // The names the manufacturing reports use for the report page size.
+            wfPageBody = wfPageSizeReporting, wfEPS_SubPage = wfPageSizeReporting, prPortrait = wfPageSizeReporting, Rpt = wfPageSizeReporting
         }
         /// <summary>
         /// The value is passed to SysLocks.gbSetSysLock as the lock mode.

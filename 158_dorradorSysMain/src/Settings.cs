@@ -53,7 +53,7 @@ namespace dorrador.Sys.Main
         /// Returns the page size for lists or reports. The defaults are 50 and 15 when no setting
         /// is stored. An unknown type returns 0.
         /// </summary>
-        public static int glGetPageSize(ClientInfo oClientInfo, wfEnumPageSize nType)
+        public static int glGetPageSize(ClientInfo oClientInfo, wfEnumPageSize nType = wfEnumPageSize.wfPageSizeReporting)
         {
             if (nType == wfEnumPageSize.wfPageSizeReporting)
             {

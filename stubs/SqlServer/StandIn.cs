@@ -254,6 +254,8 @@ namespace SqlServer
                 row["ColumnName"] = GetName(Convert.ToInt32(row["ColumnOrdinal"]));
                 foreach (string c in new[] { "AllowDBNull", "IsReadOnly", "IsAutoIncrement", "IsLong", "IsKey", "IsUnique" })
                     if (t.Columns.Contains(c) && row[c] is DBNull) row[c] = c == "AllowDBNull";
+                // An unbounded text column is a long one, as SQL Server reports varchar(max).
+                if (row["DataType"] as Type == typeof(string) && (row["ColumnSize"] is DBNull || Convert.ToInt32(row["ColumnSize"]) < 0)) { row["ColumnSize"] = int.MaxValue; if (t.Columns.Contains("IsLong")) row["IsLong"] = true; }
                 if (row["ColumnSize"] is DBNull) row["ColumnSize"] = -1;
             }
             return t;
