@@ -3076,5 +3076,44 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('TimerService', 'Timer', 1, 3, 3, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.ExchangeConnectorTimerService')
 ON CONFLICT DO NOTHING;
 
+-- ---------------------------------------------------------------------------------------------
+-- 100/072 BusinessTasks.Base.Updates.Products, FrontendApp.AspSalesTools: the product dialog's
+-- price and discount pages (txtXmlMasterPage4/5 of the posted values) are saved by the plug-ins
+-- ProductPrices and ProductDiscounts into the price- and discount-list rows of the product;
+-- price list, discount list and product 9720 to save them on.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdPriceLists ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdDiscountLists ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdPriceListProducts (PriceListID integer NOT NULL, ProductID integer NOT NULL, VariantID integer NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0);
+ALTER TABLE tdPriceListProducts ADD COLUMN IF NOT EXISTS PriceID integer;
+CREATE TABLE IF NOT EXISTS tdDiscountListProducts (DiscountID integer PRIMARY KEY, DiscountListID integer, ProductID integer,
+  VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0);
+INSERT INTO tdPriceLists (PriceListID, PriceListDesc) VALUES (9720, 'Preisliste 9720') ON CONFLICT DO NOTHING;
+INSERT INTO tdDiscountLists (DiscountListID, DiscountListDesc) VALUES (9720, 'Rabattliste 9720') ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (9720, 'P-9720', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('Products', 0, 4, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductPrices'),
+  ('Products', 0, 5, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductDiscounts') ON CONFLICT DO NOTHING;
 -- 035 BusinessTasks.Base.MailProvider.Ews: the folders it makes for an Exchange mailbox carry a description.
 ALTER TABLE tdMailFolders ADD COLUMN IF NOT EXISTS MailFolderDesc varchar(255);
+-- left-out files (031 ProductAvailability): content 3102 shows the stock state of the product in
+-- CMS status 31; product 9711 has 3 in stock (between the still-available 1 and sufficient 10).
+CREATE TABLE IF NOT EXISTS tdCMSProductAvailability (ContentID integer PRIMARY KEY, ProductStatusID integer NOT NULL DEFAULT 0,
+  VariantStatusID integer NOT NULL DEFAULT 0, WarehouseID integer NOT NULL DEFAULT 0, SufficientQuantity numeric(18,4) NOT NULL DEFAULT 0,
+  NeutralQuantity numeric(18,4) NOT NULL DEFAULT 0, SufficientAlternativeText varchar(255), NeutralAlternativeText varchar(255),
+  AlternativeText varchar(255), TextFormatID integer NOT NULL DEFAULT 0);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (3102, 'Verfügbarkeit', 3102) ON CONFLICT DO NOTHING;
+INSERT INTO tdCMSProductAvailability (ContentID, ProductStatusID, SufficientQuantity, NeutralQuantity, SufficientAlternativeText,
+  NeutralAlternativeText, AlternativeText) VALUES (3102, 31, 10, 1, 'Genügend vorhanden', 'Noch vorhanden', 'Nicht verfügbar') ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, ProductType, Stock) VALUES (9711, 'P-9711', 'Lampe', 'Stk', 1, 3) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductStockInfo (ProductID, VariantID, DivisionNr, Stock) VALUES (9711, 0, 0, 3) ON CONFLICT DO NOTHING;
+-- left-out files (031 PayPal): content 3101 is the payment form of the sales order in CMS status 32.
+CREATE TABLE IF NOT EXISTS tdCMSPayPal (ContentID integer PRIMARY KEY, BusinessEMail varchar(255), CurrencyCode varchar(20),
+  OrderIDStatusID integer NOT NULL DEFAULT 0, WithPositions integer NOT NULL DEFAULT 0, ButtonDesc varchar(255),
+  ErrorSiteID integer NOT NULL DEFAULT 0, ErrorGroupID integer NOT NULL DEFAULT 0, TargetSiteID integer NOT NULL DEFAULT 0,
+  TargetGroupID integer NOT NULL DEFAULT 0, CartSiteID integer NOT NULL DEFAULT 0, CartGroupID integer NOT NULL DEFAULT 0);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (3101, 'Bezahlen', 3101) ON CONFLICT DO NOTHING;
+INSERT INTO tdCMSPayPal (ContentID, BusinessEMail, CurrencyCode, OrderIDStatusID, WithPositions, ButtonDesc)
+  VALUES (3101, 'shop@example.org', 'EUR', 32, -1, 'Bezahlen') ON CONFLICT DO NOTHING;
+ALTER TABLE tdCMSImages ADD COLUMN IF NOT EXISTS UseType integer NOT NULL DEFAULT 0;
