@@ -3009,6 +3009,37 @@ INSERT INTO tdResourceAllocation (AllocationID, AllocationPlanID, ResourceID, Al
   (3651, 3651, 3651, '2026-03-10 10:00', '2026-03-10 11:00', 'Kundentermin') ON CONFLICT (AllocationID) DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
+-- 020 BusinessTasks.Base.Updates.Components: the bill-of-materials dialog saves the bill head
+-- (103 Component) from its DlgParams.
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('Components', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Components', 'dorrador.BusinessTasks.Base.Updates.Components.Components') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 097 BusinessTasks.Base.Updates.BaseData: a new calculation scheme (saved by the general
+-- plug-in) gets its first version, a copied one the versions of its source (102); web-shop
+-- product catalogs.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdCalculationSchemes (SchemeID integer PRIMARY KEY, SchemeDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdCalculationSchemeVersions (SchemeID integer, VersionID integer, VersionDesc varchar(255), PRIMARY KEY (SchemeID, VersionID));
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('CalculationSchemes', 'Kalkulationsschemata', 'CalculationSchemes', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('CalculationSchemes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'calculation/schemes/table.xml', 'tdCalculationSchemes', 'SchemeID', 1, 1),
+  ('CalculationSchemes', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Calculation', NULL, NULL, NULL, 0, 0) ON CONFLICT DO NOTHING;
+-- A saved web-shop product catalog renders its detail page (014) into a cache row per shop language.
+CREATE TABLE IF NOT EXISTS tdWebshop (WebshopID integer PRIMARY KEY);
+ALTER TABLE tdWebshop ADD COLUMN IF NOT EXISTS Modulation varchar(100);
+CREATE TABLE IF NOT EXISTS tdWebshopLanguages (WebShopID integer, ShopLanguage varchar(10), PRIMARY KEY (WebShopID, ShopLanguage));
+CREATE TABLE IF NOT EXISTS tdWebshopLanguagesCatalogs (WebShopID integer, ShopLanguage varchar(10), CatalogID integer, HTMLDetailProductDetailCache text,
+  PRIMARY KEY (WebShopID, ShopLanguage, CatalogID));
+CREATE TABLE IF NOT EXISTS tdWebShopImageReference (ImageID integer PRIMARY KEY, ImageDesc varchar(255), WebShopID integer, ImageType integer, language varchar(10));
+CREATE TABLE IF NOT EXISTS tdWebShopProperties (WebShopID integer, ShopProperty integer, ShopValue varchar(255), ShopValue2 varchar(255), PRIMARY KEY (WebShopID, ShopProperty));
+CREATE TABLE IF NOT EXISTS tdWebShopContentCatalogs (WebshopID integer, Type integer, ColumnID integer, RowID integer);
+INSERT INTO tdWebshop (WebshopID) VALUES (1) ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('WebShopProductCatalogs', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopProductCatalogs') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
 -- 089 BusinessTasks.Base.ExchangeConnector: the Exchange connections (one per mailbox and data
 -- kind: Addresses, Calendar, Task), which ERP record is which Exchange item, the deletes still
 -- to be sent, the addresses and contacts as the sync reads them (VwExchangeAddresses), and the
@@ -3075,6 +3106,70 @@ FROM (SELECT 'Provider=SQLOLEDB;Data Source=pgsql:127.0.0.1;Initial Catalog=ente
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('TimerService', 'Timer', 1, 3, 3, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.ExchangeConnectorTimerService')
 ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 061 FrontendApp.AspFastChange: the price-list fast change runs as a server process; the
+-- screens' selection reads the attributes of the entity.
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('PriceListFastChange', 'dorrador.FrontendApp.AspFastChange', 'dorrador.FrontendApp.AspFastChange.PriceLists', 50) ON CONFLICT DO NOTHING;
+-- The screens' selection reads the attributes of the entity and the addresses' newsletter state.
+ALTER TABLE tdAttributeTargets ADD COLUMN IF NOT EXISTS EntitySubType integer NOT NULL DEFAULT 0;
+ALTER TABLE tdAttributes ADD COLUMN IF NOT EXISTS FieldLength integer NOT NULL DEFAULT 0;
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS NewsletterRegistrationState integer NOT NULL DEFAULT 0;
+
+-- ---------------------------------------------------------------------------------------------
+-- left-out files back in the build: the reports InputTimes (126) and SalesWeekReportRep (125) by
+-- their reporting names, the chart field type of 070 (ChartDiagram), 105's purchase-order handler
+-- that logs a CRM contact after a purchase order is saved (EventPurchaseOrderSave), the CMS
+-- content types PayPal and ProductAvailability of 031; the CRM contacts and visits, support cases
+-- and their time entries that the reports read; report 9071 with a chart; week of 11 March 2026.
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('InputTimes', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'InputTimes', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.InputTimes'),
+  ('SalesWeekReportRep', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'SalesWeekReportRep', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.SalesWeekReportRep')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES
+  (70, 'ChartDiagram', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.ChartDiagram') ON CONFLICT DO NOTHING;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('PurchaseOrder', 'Save', 2, 2, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.EventPurchaseOrderSave') ON CONFLICT DO NOTHING;
+INSERT INTO tdCMSContentTypeClasses (ContentTypeClassID, AssemblyName, ClassName) VALUES
+  (3101, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.PayPal'),
+  (3102, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.ProductAvailability')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdCMSContentTypes (ContentTypeID, ContentTypeName, ContentTypeClassID) VALUES (3101, 'PayPal', 3101), (3102, 'Verfügbarkeit', 3102) ON CONFLICT DO NOTHING;
+INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('CRMOrderContactCreate', '-1') ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdSalesContacts (ContactID integer PRIMARY KEY, ContactDate timestamp, ContactDesc varchar(255), ContactDescText text,
+  ContactTopic integer, ContactType integer, ContactResult integer, RepresentativeID integer, AddressID integer, ContactPartner integer,
+  ReferenceType varchar(50), ReferenceID integer, UserName varchar(50), ProjectID integer, CreationDate timestamp, CreationUser varchar(50),
+  ChangeDate timestamp, ChangeUser varchar(50));
+CREATE TABLE IF NOT EXISTS tdSalesContactTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(255), IsVisit integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesContactTopics (TopicID integer PRIMARY KEY, TopicDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSalesContactResults (ResultID integer PRIMARY KEY, ResultDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdVisits (VisitID integer PRIMARY KEY, SalesContactID integer);
+INSERT INTO tdSalesContactTypes (TypeID, TypeDesc, IsVisit) VALUES (9791, 'Besuch', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesContactResults (ResultID, ResultDesc) VALUES (9791, 'Auftrag') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesContacts (ContactID, ContactDate, ContactDesc, ContactType, ContactResult) VALUES
+  (9791, '2026-03-03', 'Besuch Vorwoche', 9791, 9791), (9792, '2026-03-17', 'Besuch geplant', 9791, 9791),
+  (9793, '2026-03-12', 'Besuch diese Woche', 9791, 9791) ON CONFLICT DO NOTHING;
+INSERT INTO tdVisits (VisitID, SalesContactID) VALUES (9791, 9791), (9792, 9792), (9793, 9793) ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdSupportCases (CaseID integer PRIMARY KEY, CaseNumber varchar(50), CaseDesc varchar(255), AddressID integer, CaseState integer);
+CREATE TABLE IF NOT EXISTS tdHiringTimes (EntryID integer PRIMARY KEY, EntityID integer, RecordID integer, WorkingDate timestamp,
+  TimeTypeID integer, ActivityID integer, StartTime timestamp, EndTime timestamp, Amount numeric(18,4), EntryDesc varchar(255),
+  ResourceID integer, IsCalculated integer, Memo text);
+CREATE TABLE IF NOT EXISTS tdHiringTimeTypes (TimeTypeID integer PRIMARY KEY, TimeTypeDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdProjectActivities (ProjectActivityID integer PRIMARY KEY, ProjectActivityDesc varchar(255));
+ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS ResourceDesc varchar(255);
+INSERT INTO tdSupportCases (CaseID, CaseNumber, CaseDesc) VALUES (9791, 'SC-9791', 'Drucker') ON CONFLICT DO NOTHING;
+INSERT INTO tdHiringTimeTypes (TimeTypeID, TimeTypeDesc) VALUES (9791, 'Support') ON CONFLICT DO NOTHING;
+INSERT INTO tdHiringTimes (EntryID, EntityID, RecordID, WorkingDate, TimeTypeID, StartTime, EndTime, Amount, EntryDesc) VALUES
+  (9791, 7600, 9791, '2026-03-11', 9791, '2026-03-11 09:00', '2026-03-11 11:30', 2.5, 'Vor Ort') ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, ReportName) VALUES (9071, 'Diagramm', 210, 297, 'ChartReport') ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportSections (SectionID, ReportID, SectionDesc, SectionHeight, PosIndex, SectionType, ParentSectionID, DataSource, IsMainDataSource, GUID) VALUES
+  (9171, 9071, 'Kopf', 60, 1, 2, 0, NULL, 0, 'sr-9171') ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldLeft, FieldWidth, FieldHeight, FieldDesc) VALUES
+  (9271, 9171, 70, 0, 0, 100, 50, 'Umsatz') ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) VALUES (9271, 'ChartType', '1'), (9271, 'ShowLegend', '-1'), (9271, 'QualityDPI', '90');
 
 -- ---------------------------------------------------------------------------------------------
 -- 100/072 BusinessTasks.Base.Updates.Products, FrontendApp.AspSalesTools: the product dialog's

@@ -34,8 +34,8 @@ namespace dorrador.FrontendApp.AspFastChange
             string sCriteria;
             sTable = msGetTable(oClientInfo);
             sCriteria = msGetClause(oClientInfo);
-            lRecordCountTotal = DataMethods.glGetDBCount(oClientInfo, sTable, sCriteria, "1", PublicEnums.wfEnumDataSources.wfDataSourceData);
-            return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, "tdProducts.ProductID, tdProducts.ProductNumber, tdProducts.Matchcode", sTable, sCriteria, "", "tdProducts.ProductNumber", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            lRecordCountTotal = DataMethods.glGetDBCount(oClientInfo, sTable, sCriteria, "1", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, "tdProducts.ProductID, tdProducts.ProductNumber, tdProducts.Matchcode", sTable, sCriteria, "", "tdProducts.ProductNumber", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         public static Recordset grsSelectProducts(ClientInfo oClientInfo, int lTop)
@@ -110,7 +110,7 @@ namespace dorrador.FrontendApp.AspFastChange
 
             while (!oProducts.EOF)
             {
-                lProductID = oProducts.Fields("ProductID").lValue;
+                lProductID = oProducts.get_Fields("ProductID").lValue;
                 // Ordering by quantity reports the base row (quantity 0) before the scale rows of
                 // each product.
                 rsDiscount = DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tdDiscountListProducts "
@@ -118,16 +118,16 @@ namespace dorrador.FrontendApp.AspFastChange
 
                 while (!rsDiscount.EOF)
                 {
-                    int lDiscountID = rsDiscount.Fields("DiscountID").lValue;
+                    int lDiscountID = rsDiscount.get_Fields("DiscountID").lValue;
                     cDiscount = mcCalculateDiscount(oClientInfo,
-                                                  rsDiscount.Fields("ProductID").lValue,
-                                                  rsDiscount.Fields("Discount").cValue,
-                                                  rsDiscount.Fields("Quantity").cValue,
+                                                  rsDiscount.get_Fields("ProductID").lValue,
+                                                  rsDiscount.get_Fields("Discount").cValue,
+                                                  rsDiscount.get_Fields("Quantity").cValue,
                                                   lDiscountListID);
                     // Unless scale rows are to be overwritten, only the base row with quantity 0
                     // gets the new value; scale rows keep their stored discount.
-                    if (!bOverwriteScale && rsDiscount.Fields("Quantity").cValue != 0)
-                        cDiscount = rsDiscount.Fields("Discount").cValue;
+                    if (!bOverwriteScale && rsDiscount.get_Fields("Quantity").cValue != 0)
+                        cDiscount = rsDiscount.get_Fields("Discount").cValue;
 
                     // A failed update adds no progress line and the loop continues with the next
                     // row.
@@ -135,8 +135,8 @@ namespace dorrador.FrontendApp.AspFastChange
                     {
                         DataMethods2.glDBUpdate(oClientInfo, "tdDiscountListProducts", "Discount=" + DataTypeFunctions.Str(cDiscount),
                                              "DiscountID=" + lDiscountID);
-                        colProgress.Add(oProducts.Fields("ProductNumber").sValue + " - " + Dictionary.gsTranslate(oClientInfo, "Menge: ")
-                                        + dorrador.BusinessTasks.Base.ProductUnits.ProductUnit.gsFormatUnit(oClientInfo, lProductID, "", rsDiscount.Fields("Quantity").cValue)
+                        colProgress.Add(oProducts.get_Fields("ProductNumber").sValue + " - " + Dictionary.gsTranslate(oClientInfo, "Menge: ")
+                                        + dorrador.BusinessTasks.Base.ProductUnits.ProductUnit.gsFormatUnit(oClientInfo, lProductID, "", rsDiscount.get_Fields("Quantity").cValue)
                                         + " - " + Dictionary.gsTranslate(oClientInfo, "Rabatt erfolgreich aktualisiert: ") + cDiscount + "%");
                     }
                     catch { }
@@ -185,16 +185,16 @@ namespace dorrador.FrontendApp.AspFastChange
                 colProgress.Add(Dictionary.gsTranslate(oClientInfo, "Rabattliste wurde angelegt: ") + "&nbsp;" + sDiscountListName);
                 while (!oProducts.EOF)
                 {
-                    lProductID = oProducts.Fields("ProductID").lValue;
+                    lProductID = oProducts.get_Fields("ProductID").lValue;
                     rsDiscount = DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tdDiscountListProducts "
                         + " WHERE DiscountListID = " + lDiscountListID + " AND ProductID = " + lProductID + " ORDER BY Quantity");
 
                     while (!rsDiscount.EOF)
                     {
                         cDiscount = mcCalculateDiscount(oClientInfo,
-                                                      rsDiscount.Fields("ProductID").lValue,
-                                                      rsDiscount.Fields("Discount").cValue,
-                                                      rsDiscount.Fields("Quantity").cValue,
+                                                      rsDiscount.get_Fields("ProductID").lValue,
+                                                      rsDiscount.get_Fields("Discount").cValue,
+                                                      rsDiscount.get_Fields("Quantity").cValue,
                                                       lDiscountListID);
                         // Each copied row gets a fresh ID; quantity and variant are taken from the
                         // source row by its DiscountID.
@@ -203,8 +203,8 @@ namespace dorrador.FrontendApp.AspFastChange
                         // Scale rows keep their source discount only for change types 0 and 3 when
                         // overwriting is off; for adding and percentage changes every row is
                         // recalculated.
-                        if (!bOverwriteScale && (lChangeTypeDiscount == 0 || lChangeTypeDiscount == 3) && rsDiscount.Fields("Quantity").cValue != 0)
-                            cDiscount = rsDiscount.Fields("Discount").cValue;
+                        if (!bOverwriteScale && (lChangeTypeDiscount == 0 || lChangeTypeDiscount == 3) && rsDiscount.get_Fields("Quantity").cValue != 0)
+                            cDiscount = rsDiscount.get_Fields("Discount").cValue;
 
                         try
                         {
@@ -212,9 +212,9 @@ namespace dorrador.FrontendApp.AspFastChange
                           + "(DiscountID, DiscountListID, ProductID, Quantity, Discount, VariantID)"
                             + "SELECT " + lDiscountID + ", " + lDiscountListIDNew + ", ProductID, Quantity, "
                             + DataTypeFunctions.Str(cDiscount) + ",VariantID FROM tdDiscountListProducts "
-                            + "WHERE DiscountID=" + rsDiscount.Fields("DiscountID").lValue);
-                            colProgress.Add(oProducts.Fields("ProductNumber").sValue + " - " + Dictionary.gsTranslate(oClientInfo, "Menge: ")
-                                     + dorrador.BusinessTasks.Base.ProductUnits.ProductUnit.gsFormatUnit(oClientInfo, lProductID, "", rsDiscount.Fields("Quantity").cValue)
+                            + "WHERE DiscountID=" + rsDiscount.get_Fields("DiscountID").lValue);
+                            colProgress.Add(oProducts.get_Fields("ProductNumber").sValue + " - " + Dictionary.gsTranslate(oClientInfo, "Menge: ")
+                                     + dorrador.BusinessTasks.Base.ProductUnits.ProductUnit.gsFormatUnit(oClientInfo, lProductID, "", rsDiscount.get_Fields("Quantity").cValue)
                            + " - " + Dictionary.gsTranslate(oClientInfo, "Rabatt erfolgreich hinzugefügt: ") + cDiscount + "%");
                         }
                         catch { }
@@ -246,7 +246,7 @@ namespace dorrador.FrontendApp.AspFastChange
 
             while (!oProducts.EOF)
             {
-                lProductID = oProducts.Fields("ProductID").lValue;
+                lProductID = oProducts.get_Fields("ProductID").lValue;
                 // Checking per product keeps a rerun from adding a second base row.
                 bAddNullScale = !DataMethods.gbDBExists(oClientInfo, "DiscountID", "tdDiscountListProducts", "DiscountListID = " + lDiscountListID + " AND ProductID = " + lProductID + " AND Quantity = 0");
 
@@ -266,7 +266,7 @@ namespace dorrador.FrontendApp.AspFastChange
                         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdDiscountListProducts"
                                                             + "(DiscountID, DiscountListID, ProductID, Quantity, Discount) "
                                                             + "VALUES (" + lDiscountID + ", " + lDiscountListID + ", " + lProductID + ", 0, " + DataTypeFunctions.Str(cDiscount) + ")");
-                        colProgress.Add(oProducts.Fields("ProductNumber").sValue + " - " + Dictionary.gsTranslate(oClientInfo, "Menge: ")
+                        colProgress.Add(oProducts.get_Fields("ProductNumber").sValue + " - " + Dictionary.gsTranslate(oClientInfo, "Menge: ")
                                         + dorrador.BusinessTasks.Base.ProductUnits.ProductUnit.gsFormatUnit(oClientInfo, lProductID, "", 0)
                               + " - " + Dictionary.gsTranslate(oClientInfo, "Rabatt erfolgreich hinzugefügt: ") + cDiscount + "%");
                     }
@@ -309,7 +309,7 @@ namespace dorrador.FrontendApp.AspFastChange
             {
                 while (!oProducts.EOF)
                 {
-                    lProductID = oProducts.Fields("ProductID").lValue;
+                    lProductID = oProducts.get_Fields("ProductID").lValue;
                     // The product's rows in the target list are removed before copying, so the
                     // target ends up with exactly the source rows and reruns do not duplicate
                     // them.
@@ -333,8 +333,8 @@ namespace dorrador.FrontendApp.AspFastChange
                             DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdDiscountListProducts"
                                                                 + "(DiscountID, DiscountListID, ProductID, Quantity, Discount, VariantID) "
                                                                 + "VALUES (" + lDiscountID + ", " + lDiscountListID2 + ", " + lProductID + ", " + rsDiscount["Quantity"].cValue.gs2Sql() + ", " + cDiscount.gs2Sql() + "," + rsDiscount["VariantID"].lValue + ")");
-                            colProgress.Add(oProducts.Fields("ProductNumber").sValue + " - " + Dictionary.gsTranslate(oClientInfo, "Menge: ")
-                                                + dorrador.BusinessTasks.Base.ProductUnits.ProductUnit.gsFormatUnit(oClientInfo, lProductID, "", rsDiscount.Fields("Quantity").cValue)
+                            colProgress.Add(oProducts.get_Fields("ProductNumber").sValue + " - " + Dictionary.gsTranslate(oClientInfo, "Menge: ")
+                                                + dorrador.BusinessTasks.Base.ProductUnits.ProductUnit.gsFormatUnit(oClientInfo, lProductID, "", rsDiscount.get_Fields("Quantity").cValue)
                                     + " - " + Dictionary.gsTranslate(oClientInfo, "Rabatt erfolgreich hinzugefügt: ") + cDiscount + "%");
                         }
                         catch { }

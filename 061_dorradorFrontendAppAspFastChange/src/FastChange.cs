@@ -118,7 +118,7 @@ namespace dorrador.FrontendApp.AspFastChange
 												else if (sValue == "-1")
 													sOldValue = sYES;
 											}
-											else if (Extensions.bIsNotNullOrEmpty(sEntity))
+											else if (Sys.Data.Extensions.bIsNotNullOrEmpty(sEntity))
 												sOldValue = Entities.gsGetEntityDesc(oClientInfo, sEntity, sOldValue, 2);
 											else if (sFieldType == "1" || sFieldType == "2" || sFieldType == "3")
 												sOldValue = sValue;
@@ -170,13 +170,13 @@ namespace dorrador.FrontendApp.AspFastChange
 										}
 
 										//Suchwerte anzeigen
-										if (Extensions.bIsNotNullOrEmpty(sEntity))
+										if (Sys.Data.Extensions.bIsNotNullOrEmpty(sEntity))
 											sOldValue = Entities.gsGetEntityDesc(oClientInfo, sEntity, sValue, 2);
 
-										if (Extensions.bIsNotNullOrEmpty(sArray) && DataTypeFunctions.IsNumeric(sValue))
+										if (Sys.Data.Extensions.bIsNotNullOrEmpty(sArray) && DataTypeFunctions.IsNumeric(sValue))
 											sOldValue = asArray[Math.Abs(Convert.ToInt16(sValue))];
 
-										if (Extensions.bIsNotNullOrEmpty(sTable))
+										if (Sys.Data.Extensions.bIsNotNullOrEmpty(sTable))
 										{
 											Recordset rsValues = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sTable);
 											if (rsValues != null)
@@ -223,7 +223,7 @@ namespace dorrador.FrontendApp.AspFastChange
 																+ " from tdwebshopproducts"
 																+ " inner join tdproducts "
 																+ " on tdwebshopproducts.ProductID = tdproducts.ProductID ";
-															if (Extensions.bIsNotNullOrEmpty(sStmtAdd))
+															if (Sys.Data.Extensions.bIsNotNullOrEmpty(sStmtAdd))
 																sUpdate += " where " + sStmtAdd;
 														}
 														else
@@ -232,7 +232,7 @@ namespace dorrador.FrontendApp.AspFastChange
 															sUpdate += "select 1,ProductID"
 																+ " From tdproducts"
 																+ " where ";
-															if (Extensions.bIsNotNullOrEmpty(sStmtAdd)) 
+															if (Sys.Data.Extensions.bIsNotNullOrEmpty(sStmtAdd)) 
 															{
 																sUpdate += sStmtAdd;
 																sUpdate += " AND ";
@@ -244,7 +244,7 @@ namespace dorrador.FrontendApp.AspFastChange
 														sUpdate = StringFunctions.Replace(sUpdate, "$Database", oClientInfo.oClientProperties.get_sCurrentDatabase(false), true);
 														sUpdate = StringFunctions.Replace(sUpdate, "$Language", oClientInfo.oClientProperties.sCurrentLanguage, true);
 														sUpdate = StringFunctions.Replace(sUpdate, "$User", oClientInfo.oClientProperties.sCurrentUser, true);
-														if (Extensions.bIsNullOrEmpty(sValue) && Convert.ToInt16(sFieldType) > 0)
+														if (Sys.Data.Extensions.bIsNullOrEmpty(sValue) && Convert.ToInt16(sFieldType) > 0)
 															lRecordsAffected = 0;
 														else
 															lRecordsAffected += DataMethods2.glDBExecute(oClientInfo, sUpdate);
@@ -270,8 +270,8 @@ namespace dorrador.FrontendApp.AspFastChange
                                                                 break;
                                                         }
                                                         sStmtAdd = sClause.gsClauseAnd(sStmtAdd);
-                                                        sStmtAdd = BasicFunctions.IIf(Extensions.bIsNotNullOrEmpty(sStmtAdd), "WHERE " + sStmtAdd, "");
-                                                        sClauseAnd = BasicFunctions.IIf(Extensions.bIsNotNullOrEmpty(sClause), "AND " + sClause, "");
+                                                        sStmtAdd = BasicFunctions.IIf(Sys.Data.Extensions.bIsNotNullOrEmpty(sStmtAdd), "WHERE " + sStmtAdd, "");
+                                                        sClauseAnd = BasicFunctions.IIf(Sys.Data.Extensions.bIsNotNullOrEmpty(sClause), "AND " + sClause, "");
                                                         sUpdate = StringFunctions.Replace(sUpdate, "$1", sSqlValue, true);
                                                         sUpdate = StringFunctions.Replace(sUpdate, "$stmt", sStmtAdd, true);
                                                         sUpdate = StringFunctions.Replace(sUpdate, "$andstmt", sClauseAnd, true);
@@ -299,7 +299,7 @@ namespace dorrador.FrontendApp.AspFastChange
                                                         }
                                                         catch {}
 
-                                                        if (Extensions.bIsNotNullOrEmpty(sSubStatement))
+                                                        if (Sys.Data.Extensions.bIsNotNullOrEmpty(sSubStatement))
                                                         {
                                                             sUpdate = sSubStatement;
                                                             sUpdate = StringFunctions.Replace(sUpdate, "$1", sSqlValue, true);
@@ -404,7 +404,7 @@ namespace dorrador.FrontendApp.AspFastChange
 						DateTime dt = DataTypeFunctions.gdtCDate(sValue);
                         if (dt > DateTime.MinValue)
                         {
-                            sValue = Extensions.gs2Sql(dt);
+                            sValue = Sys.Data.Extensions.gs2Sql(dt);
                             sClause = DataTools.gsClauseAnd(sClause, "Attr_" + sName + "=" + sValue);
                         }
 						break;

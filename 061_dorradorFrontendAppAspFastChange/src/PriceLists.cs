@@ -1,7 +1,7 @@
 using System;
 
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Main;
 using dorrador.BusinessTasks.Base.ProductUnits;
@@ -40,8 +40,8 @@ namespace dorrador.FrontendApp.AspFastChange
 		string sTables=msGetTable(oClientInfo);
 		string sClause=msGetClause(oClientInfo);
 
-		lRecordCountTotal=DataMethods.glGetDBCount(oClientInfo,sTables,sClause,"1",PublicEnums.wfEnumDataSources.wfDataSourceData);
-		return DataMethods.grsGetDBRecordsetPage( oClientInfo,lPage, lPageSize, "tdProducts.ProductID, tdProducts.ProductNumber, tdProducts.Matchcode", sTables, sClause, "","tdProducts.ProductNumber",PublicEnums.wfEnumDataSources.wfDataSourceData);
+		lRecordCountTotal=DataMethods.glGetDBCount(oClientInfo,sTables,sClause,"1",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+		return DataMethods.grsGetDBRecordsetPage( oClientInfo,lPage, lPageSize, "tdProducts.ProductID, tdProducts.ProductNumber, tdProducts.Matchcode", sTables, sClause, "","tdProducts.ProductNumber",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 	  }
 
       /// <summary>
@@ -109,7 +109,7 @@ namespace dorrador.FrontendApp.AspFastChange
 		bool bOverwriteScalePrices;
 		Collection sLog=new Collection();
 
-		string sCurrUnit=DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID="+lPriceListID,"",PublicEnums.wfEnumDataSources.wfDataSourceData);
+		string sCurrUnit=DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID="+lPriceListID,"",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 		decimal cPrice;
 		int lPriceID;
@@ -184,7 +184,7 @@ namespace dorrador.FrontendApp.AspFastChange
 		bool bOverwriteScalePrices;
 		Collection sLog=new Collection();
 
-        string sCurrUnit=DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID="+lPriceListID,"",PublicEnums.wfEnumDataSources.wfDataSourceData);
+        string sCurrUnit=DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID="+lPriceListID,"",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 		string sPriceListDesc=GetParameter.gsGetStoredValue(oClientInfo,"fastchange_pricelists","SelectType","txtChangeName");
 
@@ -264,7 +264,7 @@ namespace dorrador.FrontendApp.AspFastChange
 		Collection sLog=new Collection();
 		bool lExists;
 		decimal cPrice;
-        string sCurrUnit=DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID="+lPriceListID,"",PublicEnums.wfEnumDataSources.wfDataSourceData);
+        string sCurrUnit=DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID="+lPriceListID,"",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 		string sValue=GetParameter.gsGetStoredValue(oClientInfo,"fastchange_pricelists","ChangePrices","cboChangeType");
 		int lType=System.Convert.ToInt16(sValue);
@@ -280,7 +280,7 @@ namespace dorrador.FrontendApp.AspFastChange
 			{
 			lProductID = oProducts.get_Fields("ProductID").lValue;
             lExists=DataMethods.gbDBExists(oClientInfo, "PriceID", "tdPriceListProducts",
-                      "PriceListID = "+lPriceListID+" AND ProductID = "+lProductID+" AND Quantity = 0",PublicEnums.wfEnumDataSources.wfDataSourceData);
+                      "PriceListID = "+lPriceListID+" AND ProductID = "+lProductID+" AND Quantity = 0",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if ((!lExists))
 			{
 				// The input price is 0, so type 1 yields just the amount and type 2 yields 0.
@@ -329,7 +329,7 @@ namespace dorrador.FrontendApp.AspFastChange
 		
 		string sNewCurr=GetParameter.gsGetStoredValue(oClientInfo,"fastchange_pricelists","SelectType","cboCurrency");
 
-		sCurrUnit=DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID="+lPriceListID,"",PublicEnums.wfEnumDataSources.wfDataSourceData);
+		sCurrUnit=DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID="+lPriceListID,"",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 		bThresholdPrices=(GetParameter.gsGetStoredValue(oClientInfo,"fastchange_pricelists","ChangePrices","chkThreshold")=="-1");
 		if (bThresholdPrices)
@@ -394,7 +394,7 @@ namespace dorrador.FrontendApp.AspFastChange
 		Collection sLog=new Collection();
 		int lNewPricelist;
 		decimal cPrice;
-		string sCurrUnit=DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID="+lPriceListID,"",PublicEnums.wfEnumDataSources.wfDataSourceData);
+		string sCurrUnit=DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID="+lPriceListID,"",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 		int lProductID;
 
 		string sValue=GetParameter.gsGetStoredValue(oClientInfo,"fastchange_pricelists","ChangePrices","cboChangeType");
@@ -606,7 +606,7 @@ namespace dorrador.FrontendApp.AspFastChange
 
 
 		lExists=DataMethods.gbDBExists(oClientInfo, "PriceID", "tdPriceListProducts",
-					      "PriceListID = "+lPriceListID+" AND ProductID = "+lProductID+" AND Quantity = 0",PublicEnums.wfEnumDataSources.wfDataSourceData);
+					      "PriceListID = "+lPriceListID+" AND ProductID = "+lProductID+" AND Quantity = 0",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 		
 		if (!lExists)
 		{	
@@ -723,19 +723,19 @@ namespace dorrador.FrontendApp.AspFastChange
 				// Purchase prices are read for the product row with VariantID 0, so all variants
 				// share one base value. A missing row yields 0, and the surcharge is then added to
 				// 0.
-				cResult=DataMethods.gcGetDBValue(oClientInfo, "LastPurchasePrice", "tdProductStockInfo", "VariantID=0 AND ProductID=" + lProductID,0m,PublicEnums.wfEnumDataSources.wfDataSourceData);
+				cResult=DataMethods.gcGetDBValue(oClientInfo, "LastPurchasePrice", "tdProductStockInfo", "VariantID=0 AND ProductID=" + lProductID,0m,Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				break;
 			  case 1: // Mittlerer Einkaufspreis
-				cResult=DataMethods.gcGetDBValue(oClientInfo, "MeanPurchasePrice", "tdProductStockInfo", "VariantID=0 AND ProductID=" + lProductID,0m,PublicEnums.wfEnumDataSources.wfDataSourceData);
+				cResult=DataMethods.gcGetDBValue(oClientInfo, "MeanPurchasePrice", "tdProductStockInfo", "VariantID=0 AND ProductID=" + lProductID,0m,Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				break;
 			  case 2: // Kalkulatorischer Einkaufspreis
-				cResult=DataMethods.gcGetDBValue(oClientInfo, "CalcPurchasePrice", "tdProductStockInfo", "VariantID=0 AND ProductID=" + lProductID,0m,PublicEnums.wfEnumDataSources.wfDataSourceData);
+				cResult=DataMethods.gcGetDBValue(oClientInfo, "CalcPurchasePrice", "tdProductStockInfo", "VariantID=0 AND ProductID=" + lProductID,0m,Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				break;
 			  case 3: // Lieferantenpreis
 				// Uses the supplier price of the product's main supplier only. Without such a row
 				// the result is 0.
-				cResult=DataMethods.gcGetDBValue(oClientInfo, "Price", "tdProductSuppliers ps INNER JOIN tdProducts p ON ps.ProductID = p.ProductID AND ps.SupplierID = p.MainSupplier", "p.ProductID=" + lProductID,0m,PublicEnums.wfEnumDataSources.wfDataSourceData);
+				cResult=DataMethods.gcGetDBValue(oClientInfo, "Price", "tdProductSuppliers ps INNER JOIN tdProducts p ON ps.ProductID = p.ProductID AND ps.SupplierID = p.MainSupplier", "p.ProductID=" + lProductID,0m,Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				break;
 			}
 			if (sSurcharge.bIsNotNullOrEmpty())
@@ -747,7 +747,7 @@ namespace dorrador.FrontendApp.AspFastChange
 			// chosen in the dialog. A product scheme of 0 falls back to the dialog's scheme.
 			if((bUseProductScheme)) {
 
-				int lSchemeProduct = DataMethods.glGetDBValue(oClientInfo, "CalculationScheme", "tdProducts", "ProductID=" + lProductID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+				int lSchemeProduct = DataMethods.glGetDBValue(oClientInfo, "CalculationScheme", "tdProducts", "ProductID=" + lProductID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (lSchemeProduct!=0)
 				 lScheme=lSchemeProduct;
 			}
@@ -761,7 +761,7 @@ namespace dorrador.FrontendApp.AspFastChange
 				if (cQuantity==0)
 					cQuantity=1;
 
-				rsPriceList=DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPriceLists","PriceListID="+lPriceListID,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
+				rsPriceList=DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPriceLists","PriceListID="+lPriceListID,"","",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				oCalc=new CalculationDefinition();
 				oCalc.gbLoad(oClientInfo, lScheme);
@@ -927,7 +927,7 @@ namespace dorrador.FrontendApp.AspFastChange
 			{
 				// With subgroups ticked, the group's tree path is used as a LIKE prefix to take in
 				// every descendant group. A group with no tree path falls back to an exact match.
-				string sParent = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sParam.gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				string sParent = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sParam.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if ((sParent.bIsNotNullOrEmpty()))
 					sClause = DataTools.gsClauseAnd(sClause, "tdProducts.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sParent + "%").gs2Sql() + ")");
 				else
@@ -948,7 +948,7 @@ namespace dorrador.FrontendApp.AspFastChange
 			{
 				// The same prefix rule applies to catalogs. A catalog with no tree path matches
 				// only its direct members.
-				string sParent = DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" + lProductCatalog, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				string sParent = DataMethods.gsGetDBValue(oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" + lProductCatalog, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if ((sParent.bIsNullOrEmpty()))
 					sClause = sClause.gsClauseAnd(" EXISTS(SELECT * FROM tdProductCatalogProducts pcp WHERE tdProducts.ProductID=pcp.ProductID AND pcp.CatalogID=" + lProductCatalog + ")");
 				else
@@ -1057,7 +1057,7 @@ namespace dorrador.FrontendApp.AspFastChange
 			int lSelectedPriceListID = DataTypeFunctions.glCInt(GetParameter.gsGetStoredValue(oClientInfo,"fastchange_pricelists","SelectType","cboPriceList"));
 
 			sNewCurrUnit=GetParameter.gsGetStoredValue(oClientInfo,"fastchange_pricelists","SelectType","cboCurrency");
-			sOldCurrUnit=DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID="+lSelectedPriceListID,"",PublicEnums.wfEnumDataSources.wfDataSourceData);
+			sOldCurrUnit=DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdPriceLists", "PriceListID="+lSelectedPriceListID,"",Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			// The old unit must be stored before the header update below overwrites it.
 			// mbConvertPriceList relies on it.

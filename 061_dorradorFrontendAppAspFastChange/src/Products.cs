@@ -19,7 +19,7 @@ namespace dorrador.FrontendApp.AspFastChange
 			sClause = msGetClause(oClientInfo);
 			sSql += BasicFunctions.IIf(sClause.bIsNotNullOrEmpty(), " WHERE " + sClause, "");
 
-			return oClientInfo.grsGetDBRecordsetDirect(sSql);
+			return DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
 		}
 
 		public static Recordset grsSelectProducts(ClientInfo oClientInfo, int lTop)
@@ -34,7 +34,7 @@ namespace dorrador.FrontendApp.AspFastChange
 			sClause = msGetClause(oClientInfo);
 			sSql += BasicFunctions.IIf(sClause.bIsNotNullOrEmpty(), " WHERE " + sClause, "");
 
-			return oClientInfo.grsGetDBRecordsetDirect(sSql);
+			return DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
 		}
 
 		public static Recordset grsSelectProducts(ClientInfo oClientInfo, int lPage, int lPageSize, ref int lRecordCountTotal)
@@ -44,9 +44,9 @@ namespace dorrador.FrontendApp.AspFastChange
 
 			sFrom = "tdProducts";
 			sClause = msGetClause(oClientInfo);
-			lRecordCountTotal = oClientInfo.glGetDBCount(sFrom, sClause, "1");
+			lRecordCountTotal = DataMethods.glGetDBCount(oClientInfo, sFrom, sClause, "1");
 
-			return oClientInfo.grsGetDBRecordsetPage(lPage, lPageSize, "tdProducts.ProductID, tdProducts.ProductNumber, tdProducts.Matchcode", sFrom, sClause, "", "tdProducts.ProductNumber");
+			return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, "tdProducts.ProductID, tdProducts.ProductNumber, tdProducts.Matchcode", sFrom, sClause, "", "tdProducts.ProductNumber");
 		}
 
 		public static Collection goShowChanges(ClientInfo oClientInfo, string sTitle, XmlDocument oXmlFields)
@@ -159,19 +159,19 @@ namespace dorrador.FrontendApp.AspFastChange
 			sXml = oXml.selectSingleNode("//Call/Params/DlgParams").xml;
 
 			sClauseDes = "txtProductNumberFromExt:tdProducts.ProductNumber>='$1';txtProductNumberToExt:tdProducts.ProductNumber<='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "txtTaxFrom:tdProducts.Taxation>='$1';txtTaxTo:tdProducts.Taxation<='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "txtRevenueCodeFrom:tdProducts.RevenueCode>='$1';txtRevenueCodeTo:tdProducts.RevenueCode<='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "txtMatchcodeFrom:tdProducts.Matchcode>='$1';txtMatchcodeTo:tdProducts.Matchcode<='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "cboProductType: tdProducts.ProductType='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			string sClausePart = sXml.gsGetXMLText("cboProductState", "");
 			if(sClausePart.bIsNotNullOrEmpty())
@@ -190,7 +190,7 @@ namespace dorrador.FrontendApp.AspFastChange
 				sClause = sClause.gsClauseAnd("tdProducts.CostObjective=" + sClausePart.glCInt());
 
 			sClauseDes = "txtMainWarehouseFrom:tdProductStockInfo.MainWarehouse>='$1';txtMainWarehouseTo:tdProductStockInfo.MainWarehouse<='$1';";
-			sClausePart = sClauseDes.gsBuildClauseFromXML(sXml);
+			sClausePart = XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml);
 			if(sClausePart.bIsNotNullOrEmpty())
 			{
 				sClausePart = sClausePart.gsClauseAnd("tdProductStockInfo.VariantID=0");
@@ -242,16 +242,16 @@ namespace dorrador.FrontendApp.AspFastChange
 			}
 
 			sClauseDes = "cboImports:tdProducts.FromImport=$1;";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "txtManufacturer:tdProducts.ManufacturerID=$1;";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "txtMainSupplier:tdProducts.MainSupplier=$1;";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "cboDivisionNr:tdProducts.Division=$1;";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 
 

@@ -28,19 +28,19 @@ namespace dorrador.FrontendApp.AspFastChange
 			sXml = oXml.selectSingleNode("//Call/Params/DlgParams").xml;
 
 			sClauseDes = "txtProductNumberFromExt:tdProducts.ProductNumber>='$1';txtProductNumberToExt:tdProducts.ProductNumber<='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "txtTaxFrom:tdProducts.Taxation>='$1';txtTaxTo:tdProducts.Taxation<='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "txtRevenueCodeFrom:tdProducts.RevenueCode>='$1';txtRevenueCodeTo:tdProducts.RevenueCode<='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "txtMatchcodeFrom:tdProducts.Matchcode>='$1';txtMatchcodeTo:tdProducts.Matchcode<='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "txtMainWarehouseFrom:tdProductStockInfo.MainWarehouse>='$1';txtMainWarehouseTo:tdProductStockInfo.MainWarehouse<='$1';";
-			string sClauseStockInfo = sClauseDes.gsBuildClauseFromXML(sXml);
+			string sClauseStockInfo = XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml);
 			if(sClauseStockInfo.bIsNotNullOrEmpty())
 			{
 				sClauseStockInfo = sClauseStockInfo.gsClauseAnd("tdProductStockInfo.VariantID=0");
@@ -71,7 +71,7 @@ namespace dorrador.FrontendApp.AspFastChange
 			sClause = sClause.gsClauseAnd(sClauseTypes);
 
 			sClauseDes = "cboImports:tdProducts.FromImport=$1;";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			return sClause;
 		}

@@ -19,7 +19,7 @@ namespace dorrador.FrontendApp.AspFastChange
 			sClause = msGetClause(oClientInfo);
 			sSql += BasicFunctions.IIf(sClause.bIsNotNullOrEmpty(), " WHERE " + sClause, "");
 
-			return oClientInfo.grsGetDBRecordsetDirect(sSql);
+			return DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
 		}
 
 		public static Recordset grsSelectProspects(ClientInfo oClientInfo, int lTop)
@@ -34,7 +34,7 @@ namespace dorrador.FrontendApp.AspFastChange
 			sClause = msGetClause(oClientInfo);
 			sSql += BasicFunctions.IIf(sClause.bIsNotNullOrEmpty(), " WHERE " + sClause, "");
 
-			return oClientInfo.grsGetDBRecordsetDirect(sSql);
+			return DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
 		}
 
 		public static Recordset grsSelectProspects(ClientInfo oClientInfo, int lPage, int lPageSize, ref int lRecordCountTotal)
@@ -44,9 +44,9 @@ namespace dorrador.FrontendApp.AspFastChange
 
 			sFrom = "tdProspects INNER JOIN tdAddresses ON tdProspects.AddressID = tdAddresses.AddressID";
 			sClause = msGetClause(oClientInfo);
-			lRecordCountTotal = oClientInfo.glGetDBCount(sFrom, sClause, "1");
+			lRecordCountTotal = DataMethods.glGetDBCount(oClientInfo, sFrom, sClause, "1");
 
-			return oClientInfo.grsGetDBRecordsetPage(lPage, lPageSize, "tdProspects.ProspectID,tdProspects.ProspectNumber,tdAddresses.Matchcode", sFrom, sClause, "", "tdProspects.ProspectNumber");
+			return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, "tdProspects.ProspectID,tdProspects.ProspectNumber,tdAddresses.Matchcode", sFrom, sClause, "", "tdProspects.ProspectNumber");
 		}
 
 		public static Collection goShowChanges(ClientInfo oClientInfo, string sTitle, XmlDocument oXmlFields, bool bProcess = false)
@@ -83,20 +83,20 @@ namespace dorrador.FrontendApp.AspFastChange
 			sXml = oXml.selectSingleNode("//Call/Params/DlgParams").xml;
 
 			sClauseDes = "txtProspectNumberFromExt:tdProspects.ProspectNumber>='$1';txtProspectNumberToExt:tdProspects.ProspectNumber<='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 			sClauseDes = "txtZipCodeFrom:tdAddresses.PostalCode>='$1';txtZipCodeTo:tdAddresses.PostalCode<='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 			sClauseDes = "cboCountry:tdAddresses.Country='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "txtRepresentativeFrom:tdProspects.Representative='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "txtZipCodeFrom:tdAddresses.PostalCode>='$1';txtZipCodeTo:tdAddresses.PostalCode<='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			sClauseDes = "cboProspectSources:tdProspects.ProspectSource='$1';";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			string sClausePart = sXml.gsGetXMLText("cboProspectGroup", "");
 			string sProspectGroupTree;
@@ -118,7 +118,7 @@ namespace dorrador.FrontendApp.AspFastChange
 
 
 			sClauseDes = "cboImports:tdAddresses.FromImport=$1;";
-			sClause = sClause.gsClauseAnd(sClauseDes.gsBuildClauseFromXML(sXml));
+			sClause = sClause.gsClauseAnd(XmlFunctions.gsBuildClauseFromXML(sClauseDes, sXml));
 
 			// eigene Kennzeichen als Filter angegeben?
 			sAttributeClause = FastChange.fsGetAttributeClause(oClientInfo, 1400, sXml);

@@ -16,7 +16,7 @@ namespace dorrador.FrontendApp.AspFastChange {
             var sClause = msGetClause(oClientInfo);
             sSQL += sClause.bIsNotNullOrEmpty() ? " WHERE " + sClause : "";
 
-            return oClientInfo.grsGetDBRecordsetDirect(sSQL);
+            return DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
         }
 
         public static Recordset grsSelectSuppliers(ClientInfo oClientInfo, int lTop) {
@@ -31,16 +31,16 @@ namespace dorrador.FrontendApp.AspFastChange {
             var sClause = msGetClause(oClientInfo);
             sSQL += sClause.bIsNotNullOrEmpty() ? " WHERE " + sClause : "";
 
-            return oClientInfo.grsGetDBRecordsetDirect(sSQL);
+            return DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
         }
 
         public static Recordset grsSelectSuppliers(ClientInfo oClientInfo, int lPage, int lPageSize, ref int lRecordCountTotal) {
             var sTable = "tdSuppliers INNER JOIN tdAddresses ON tdSuppliers.AddressID = tdAddresses.AddressID";
             var sClause = msGetClause(oClientInfo);
 
-            lRecordCountTotal = oClientInfo.glGetDBCount(sTable, sClause, "1", PublicEnums.wfEnumDataSources.wfDataSourceData);
-            return oClientInfo.grsGetDBRecordsetPage(lPage, lPageSize, "tdSuppliers.SupplierID, tdSuppliers.SupplierNumber, tdAddresses.Matchcode",
-                sTable, sClause, "", "tdSuppliers.SupplierNumber", PublicEnums.wfEnumDataSources.wfDataSourceData);
+            lRecordCountTotal = DataMethods.glGetDBCount(oClientInfo, sTable, sClause, "1", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, "tdSuppliers.SupplierID, tdSuppliers.SupplierNumber, tdAddresses.Matchcode",
+                sTable, sClause, "", "tdSuppliers.SupplierNumber", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         public static Collection goShowChanges(ClientInfo oClientInfo, string sTitle, XmlDocument oXmlFields, bool bProcess = false) {
@@ -113,7 +113,7 @@ namespace dorrador.FrontendApp.AspFastChange {
                 sClause = DataTools.gsClauseAnd(sClause, fsWhereClause);
             }
 
-            var sEntityPermissionClause = Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Suppliers", "");
+            var sEntityPermissionClause = Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Suppliers", "");
             sClause = sClause.gsClauseAnd(sEntityPermissionClause);
 
             var oParam = new DynamicObject();
@@ -121,7 +121,7 @@ namespace dorrador.FrontendApp.AspFastChange {
             oParam.set_Prop("Clause", sClause);
             oParam.set_Prop("XmlParams", sXML);
 
-            if (oClientInfo.gbRaiseAfterEventObject("FastChange", "SelectSuppliersClause", "", oParam))
+            if (SysEvents.gbRaiseAfterEventObject(oClientInfo, "FastChange", "SelectSuppliersClause", "", oParam))
                 sClause = oParam.get_sProp("Clause", "");
 
             return sClause;
@@ -163,7 +163,7 @@ namespace dorrador.FrontendApp.AspFastChange {
 
         internal static string sAttributeClause(ClientInfo oClientInfo) {
             var sClause = "EXISTS (SELECT 1 FROM tdAttributeTargets t WHERE t.AttributeName=tdAttributes.AttributeName AND t.EntitySubType IN (0,4) AND t.AttributeEntity=1000)";
-            var sPermission = Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Attributes", "");
+            var sPermission = Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Attributes", "");
             return sClause.gsClauseAnd(sPermission, sPermission.bIsNotNullOrEmpty());
         }
     }
