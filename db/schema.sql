@@ -3212,3 +3212,4 @@ INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (3101, 
 INSERT INTO tdCMSPayPal (ContentID, BusinessEMail, CurrencyCode, OrderIDStatusID, WithPositions, ButtonDesc)
   VALUES (3101, 'shop@example.org', 'EUR', 32, -1, 'Bezahlen') ON CONFLICT DO NOTHING;
 ALTER TABLE tdCMSImages ADD COLUMN IF NOT EXISTS UseType integer NOT NULL DEFAULT 0;
+

@@ -84,12 +84,12 @@ Public Class PayPal
                 oFastString.bAppend(msGetHiddenInputHTML("cancel_return", ASPCMSFunctions.gsActionCMS(oCMSInfo, _
                     oCMSInfo.lCurrentSiteID, _
                     oCMSInfo.lCurrentGroupID, _
-                    oCMSInfo.bSSL, True)))
+                    oCMSInfo.bSSL)))
             Case Else
                 oFastString.bAppend(msGetHiddenInputHTML("cancel_return", ASPCMSFunctions.gsActionCMS(oCMSInfo, _
                     oConfig.lProp("ErrorSiteID", 0), _
                     oConfig.lProp("ErrorGroupID", 0), _
-                    oCMSInfo.bSSL, True)))
+                    oCMSInfo.bSSL)))
         End Select
 
         ' Return only if Target 
@@ -100,7 +100,7 @@ Public Class PayPal
             oFastString.bAppend(msGetHiddenInputHTML("return", ASPCMSFunctions.gsActionCMS(oCMSInfo, _
                 oConfig.lProp("TargetSiteID", 0), _
                 oConfig.lProp("TargetGroupID", 0), _
-                oCMSInfo.bSSL, True)))
+                oCMSInfo.bSSL)))
         End If
 
         ' rm
@@ -115,7 +115,7 @@ Public Class PayPal
             oFastString.bAppend(msGetHiddenInputHTML("shopping_url", ASPCMSFunctions.gsActionCMS(oCMSInfo, _
                 oConfig.lProp("CartSiteID", 0), _
                 oConfig.lProp("CartGroupID", 0), _
-                oCMSInfo.bSSL, True)))
+                oCMSInfo.bSSL)))
         End If
 
         ' WithPositions chooses itemized cart fields; otherwise one total is sent for the
@@ -215,7 +215,7 @@ Public Class PayPal
         If sTargetCurrUnit <> sCurrUnit Then
             cPrice = Currencies.gcCurrConvert(oCMSInfo.oClientInfo, _
                                               cPrice, _
-                                              oCMSInfo.oClientInfo.oClientProperties.lCurrentPeriod, _
+                                              Period.gdtPeriod2Date(oCMSInfo.oClientInfo, oCMSInfo.oClientInfo.oClientProperties.lCurrentPeriod), _
                                               sCurrUnit, 0, _
                                               sTargetCurrUnit, 0, True)
         End If
@@ -394,12 +394,12 @@ Public Class PayPal
             If sTargetCurrUnit <> sCurrUnit Then
                 cPrice = Currencies.gcCurrConvert(oCMSInfo.oClientInfo, _
                                                   cPrice, _
-                                                  oCMSInfo.oClientInfo.oClientProperties.lCurrentPeriod, _
+                                                  Period.gdtPeriod2Date(oCMSInfo.oClientInfo, oCMSInfo.oClientInfo.oClientProperties.lCurrentPeriod), _
                                                   sCurrUnit, 0, _
                                                   sTargetCurrUnit, 0, True)
                 cTax = Currencies.gcCurrConvert(oCMSInfo.oClientInfo, _
                                                 cTax, _
-                                                oCMSInfo.oClientInfo.oClientProperties.lCurrentPeriod, _
+                                                Period.gdtPeriod2Date(oCMSInfo.oClientInfo, oCMSInfo.oClientInfo.oClientProperties.lCurrentPeriod), _
                                                 sCurrUnit, 0, _
                                                 sTargetCurrUnit, 0, True)
             End If

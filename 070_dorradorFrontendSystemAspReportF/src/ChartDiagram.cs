@@ -9,6 +9,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Document;
 using dorrador.FrontendSystem.AspReports;
+using dorrador.FrontendSystem.AspChart;
 
 namespace dorrador.FrontendSystem.AspReportFieldTypes
 {

@@ -239,7 +239,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
       // from the first row.
       while (!rs.EOF)
       {
-        rs.Item("WorkingDay").Value=CalendarInfo.gsGetDayDesc(oClientInfo, 0,true, rs.Item("WorkingDate").dtValue);
+        rs.get_Item("WorkingDay").Value=DataFunctions.gsGetDayDesc(oClientInfo, 0,true, rs.get_Item("WorkingDate").dtValue);
         rs.MoveNext();
       }
       rs.MoveFirst();

@@ -90,7 +90,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
             wfPositionFlagShipmentCosts = wfEnumSalesPosFlags.wfSalesPosFlagShipmentPos,
             wfPositionFlagShowAdditional = wfEnumSalesPosFlags.wfSalesPosFlagShowAdditional,
             wfPositionFlagResetSurchargeBatch = wfEnumSalesPosFlags.wfSalesPosFlagResetSurchargeBatch,
-            wfPositionFlagValuatePriceEachUnit = wfEnumSalesPosFlags.wfSalesPosFlagValuatePriceEachUnit
+            wfPositionFlagValuatePriceEachUnit = wfEnumSalesPosFlags.wfSalesPosFlagValuatePriceEachUnit,
+            // Origin position of a set (kit) part; no part here sets it.
+            wfPositionFlagSetpartOrigin = 512
         }
 
         /// <summary>
