@@ -3172,6 +3172,95 @@ INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldL
 INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) VALUES (9271, 'ChartType', '1'), (9271, 'ShowLegend', '-1'), (9271, 'QualityDPI', '90');
 
 -- ---------------------------------------------------------------------------------------------
+-- 042 BusinessTasks.Reporting.Manufacturing: the production-order reports by their reporting
+-- names, and production order 9421 of component 9381 (038) with its material position: 3 pieces
+-- of product 9382 for each piece made.
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('ProductionOrders', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'ProductionOrders', 'dorrador.BusinessTasks.Reporting.Manufacturing.ProductionOrders'),
+  ('ProductionOrderMain', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'ProductionOrderMain', 'dorrador.BusinessTasks.Reporting.Manufacturing.ProductionOrderMain'),
+  ('ProductionOrderPosProduct', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'ProductionOrderPosProduct', 'dorrador.BusinessTasks.Reporting.Manufacturing.ProductionOrderPosProduct'),
+  ('ProductionOrderPosComponent', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'ProductionOrderPosComponent', 'dorrador.BusinessTasks.Reporting.Manufacturing.ProductionOrderPosComponent'),
+  ('ProductionOrderPosProdComp', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'ProductionOrderPosProdComp', 'dorrador.BusinessTasks.Reporting.Manufacturing.ProductionOrderPosProdComp'),
+  ('ProductionOrderPosText', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'ProductionOrderPosText', 'dorrador.BusinessTasks.Reporting.Manufacturing.ProductionOrderPosText'),
+  ('ProductionOrderPosWorkprocess', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'ProductionOrderPosWorkprocess', 'dorrador.BusinessTasks.Reporting.Manufacturing.ProductionOrderPosWorkprocess'),
+  ('ProductionOrderPosWorkprocessTimes', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'ProductionOrderPosWorkprocessTimes', 'dorrador.BusinessTasks.Reporting.Manufacturing.ProductionOrderPosWorkprocessTimes'),
+  ('ProductionOrderPosWorkprocessCosts', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'ProductionOrderPosWorkprocessCosts', 'dorrador.BusinessTasks.Reporting.Manufacturing.ProductionOrderPosWorkprocessCosts'),
+  ('ProductionOrderBackOrderList', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'ProductionOrderBackOrderList', 'dorrador.BusinessTasks.Reporting.Manufacturing.ProductionOrderBackOrderList'),
+  ('ProductionOrderReleaseList', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'ProductionOrderReleaseList', 'dorrador.BusinessTasks.Reporting.Manufacturing.ProductionOrderReleaseList'),
+  ('ManufacturingComponents', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'Components', 'dorrador.BusinessTasks.Reporting.Manufacturing.Components'),
+  ('WorkProcessResources', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'WorkProcessResources', 'dorrador.BusinessTasks.Reporting.Manufacturing.WorkProcessResources')
+ON CONFLICT DO NOTHING;
+ALTER TABLE tdComponentPosTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(100);
+INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (9421, 'PA-9421', 9381, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,
+  ComponentPosUnit, ComponentBaseQuantity) VALUES (942101, 9421, 1, 938101, 2, 9382, 30, 'Stk', 3) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 047 FrontendApp.ShopConnectorMagento.V2_3 (and the shop-connector framework it calls): the
+-- connector tables (tdSC*), the log, a test shop 947 (its APIURL is set to the stand-in
+-- stubs/MagentoServer by the test), its product profile 947 exporting product 9471 at the
+-- price of price list 947, and the sales order's reference to the connector order.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdSCShops (ShopID integer PRIMARY KEY, ShopDesc varchar(100), ShopTypeVersionID integer NOT NULL DEFAULT 0,
+  APIURL varchar(255), APIUserName varchar(100), APIPassword varchar(100), APIWebsiteTLS varchar(10), RootCatalogID integer NOT NULL DEFAULT 0,
+  DivisionID integer NOT NULL DEFAULT 0, ProductAssignmentField varchar(50), ProductAssignmentAttribute varchar(50),
+  CatalogAssignmentField varchar(50), CatalogAssignmentAttribute varchar(50), GuestCustomerUsage integer NOT NULL DEFAULT 0,
+  GuestCustomerID integer NOT NULL DEFAULT 0, SalesOrderImportCustomerConfig varchar(10), B2CB2BDifferentiationConfig integer NOT NULL DEFAULT 0,
+  ProductPriceField integer NOT NULL DEFAULT 0, ImportOrderStateIDs varchar(255), OrderImportFromDate varchar(50),
+  PaymentConditions integer NOT NULL DEFAULT 0, SalesOrderType integer NOT NULL DEFAULT 2);
+CREATE TABLE IF NOT EXISTS tdSCShopProperties (ShopID integer NOT NULL, PropName varchar(100) NOT NULL, PropValue varchar(500), PRIMARY KEY (ShopID, PropName));
+CREATE TABLE IF NOT EXISTS tdSCShopTypeVersions (ShopTypeVersionID integer PRIMARY KEY, ShopTypeID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSCShopLanguages (ShopID integer NOT NULL, LanguageID varchar(10) NOT NULL, ShopDefaultLanguage smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSCShopTaxTypes (ShopID integer NOT NULL, Taxation integer NOT NULL, ShopTaxType varchar(50));
+CREATE TABLE IF NOT EXISTS tdSCOrderStates (ShopID integer NOT NULL, OrderState integer NOT NULL, ShopOrderState varchar(50));
+CREATE TABLE IF NOT EXISTS tdSCProductProfiles (ProductProfileID integer PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0,
+  PriceListID integer NOT NULL DEFAULT 0, LanguageID varchar(10));
+CREATE TABLE IF NOT EXISTS tdSCProductProfileProperties (ProductProfileID integer NOT NULL, PropName varchar(100) NOT NULL, PropValue varchar(500),
+  PRIMARY KEY (ProductProfileID, PropName));
+CREATE TABLE IF NOT EXISTS tdSCProductProfileFieldMappings (ProductProfileID integer NOT NULL, ShopField varchar(100), ProductField varchar(100));
+CREATE TABLE IF NOT EXISTS tdSCProducts (SCProductID integer PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0,
+  VariantID integer NOT NULL DEFAULT 0, ShopProductID varchar(50), SyncDate timestamp);
+CREATE TABLE IF NOT EXISTS tdSCCatalogs (SCCatalogID integer PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0, CatalogID integer NOT NULL DEFAULT 0,
+  ShopCatalogID varchar(50));
+CREATE TABLE IF NOT EXISTS tdSCDimensions (ShopID integer NOT NULL DEFAULT 0, DimensionID integer NOT NULL DEFAULT 0, ShopValue varchar(50), ShopValueCode varchar(100));
+CREATE TABLE IF NOT EXISTS tdSCDimensionValues (ShopID integer NOT NULL DEFAULT 0, ShopDimensionID integer NOT NULL DEFAULT 0,
+  DimensionValueID varchar(50), Shopvalue varchar(100));
+CREATE TABLE IF NOT EXISTS tdSCCustomers (ShopID integer NOT NULL, ShopCustomerID varchar(50), CustomerID integer NOT NULL);
+CREATE TABLE IF NOT EXISTS tdSCAddresses (ShopID integer NOT NULL, ShopAddressID varchar(50), AddressID integer NOT NULL);
+CREATE TABLE IF NOT EXISTS tdSCOrders (ConnectorOrderID integer PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0, CustomerID integer NOT NULL DEFAULT 0,
+  ShopOrderID integer NOT NULL DEFAULT 0, ShopOrderNumber varchar(50), ShopCustomerID varchar(50), ShopState varchar(50), CurrCode varchar(10),
+  CreationDate varchar(50), UpdateDate varchar(50), GrandTotal numeric(19,4), ShipmentCost numeric(19,4), ShopPaymentMethod varchar(100),
+  ShopShippingMethod varchar(255), ShopPaymentAddress varchar(50), ShopShippingAddress varchar(50), OrderState integer NOT NULL DEFAULT 0,
+  CustomerAccountMode integer NOT NULL DEFAULT 0, CustomerState varchar(10), SAState varchar(10), ShopCustomerComment text, Data text);
+CREATE TABLE IF NOT EXISTS tdSCOrderPositions (ConnectorOrderPosID integer PRIMARY KEY, ConnectorOrderID integer NOT NULL DEFAULT 0,
+  ShopID integer NOT NULL DEFAULT 0, PositionNumber integer NOT NULL DEFAULT 0, ShopProductID varchar(50), ShopPosText varchar(255),
+  PositionQuantity numeric(19,4), PositionUnitPrice numeric(19,4), PositionDiscount numeric(19,4), PosMatchType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSCLogging (LogID serial PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0, LogTime timestamp, LogType integer,
+  SalesOrderRef varchar(50), LogMessage text);
+CREATE TABLE IF NOT EXISTS tdPriceListProducts (PriceListID integer NOT NULL, ProductID integer NOT NULL, VariantID integer NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdManufacturers (ManufacturerID integer PRIMARY KEY, ManufacturerKey varchar(50), ManufacturerName varchar(100), Homepage varchar(255));
+CREATE TABLE IF NOT EXISTS tdUnits (UnitName varchar(20) PRIMARY KEY, UnitDesc varchar(100));
+ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS WebDescription text;
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS ReferenceConnectorOrderID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ProductWidth numeric(19,4), ADD COLUMN IF NOT EXISTS ProductLength numeric(19,4),
+  ADD COLUMN IF NOT EXISTS ProductHeight numeric(19,4), ADD COLUMN IF NOT EXISTS EANNumber varchar(50);
+CREATE TABLE IF NOT EXISTS tdSCProductGroups (ShopID integer NOT NULL, ProductGroupName varchar(100), ShopAttributeSetID integer NOT NULL DEFAULT 0);
+ALTER TABLE tdProductCatalogProducts ADD COLUMN IF NOT EXISTS ProductSortOrder integer NOT NULL DEFAULT 0;
+INSERT INTO tdSCShops (ShopID, ShopDesc, APIURL, APIUserName, APIPassword, ProductAssignmentField, SalesOrderImportCustomerConfig,
+  GuestCustomerUsage, GuestCustomerID) VALUES (947, 'Magento (Test)', 'http://127.0.0.1/rest/', 'admin', 'admin', 'ProductNumber', '1', 1, 9470)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdSCShopProperties (ShopID, PropName, PropValue) VALUES (947, 'WebsiteID', '1'),
+  (947, 'PruductExportStandardAttributeSetID', '4'), (947, 'ProductExportStandardVisibilityID', '4') ON CONFLICT DO NOTHING;
+INSERT INTO tdSCShopTaxTypes (ShopID, Taxation, ShopTaxType) SELECT 947, 1, '2' WHERE NOT EXISTS (SELECT 1 FROM tdSCShopTaxTypes WHERE ShopID=947);
+INSERT INTO tdSCProductProfiles (ProductProfileID, ShopID, PriceListID, LanguageID) VALUES (947, 947, 947, 'DE') ON CONFLICT DO NOTHING;
+INSERT INTO tdPriceLists (PriceListID, PriceListDesc) VALUES (947, 'Shop 947') ON CONFLICT DO NOTHING;
+INSERT INTO tdPriceListProducts (PriceListID, ProductID, VariantID, Quantity, Price) SELECT 947, 9471, 0, 0, 12.5
+  WHERE NOT EXISTS (SELECT 1 FROM tdPriceListProducts WHERE PriceListID=947);
+INSERT INTO tdWebShopProducts (ProductID) VALUES (9471) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
 -- 100/072 BusinessTasks.Base.Updates.Products, FrontendApp.AspSalesTools: the product dialog's
 -- price and discount pages (txtXmlMasterPage4/5 of the posted values) are saved by the plug-ins
 -- ProductPrices and ProductDiscounts into the price- and discount-list rows of the product;
@@ -3190,6 +3279,34 @@ INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (9720, 'P-972
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('Products', 0, 4, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductPrices'),
   ('Products', 0, 5, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductDiscounts') ON CONFLICT DO NOTHING;
+-- 066 FrontendApp.Print: a designed print form (tdPrintForms: page size "format;width;height" and
+-- margins "left;right;top;bottom;unit" in cm) with its sections in sequence (tdPrintFormsSettings,
+-- tdPrintFormMembers of a member type) and the cells of each section (tdPrintFormsMemberContent);
+-- form 6601 prints sales order 6601.
+CREATE TABLE IF NOT EXISTS tdPrintForms (FormID integer PRIMARY KEY, FormDesc varchar(255), PageSize varchar(100), Margins varchar(100),
+  Params text, PageDisplayParams varchar(50), EmbedFontsInPDF smallint NOT NULL DEFAULT 0, PDFBackGroundDoc integer NOT NULL DEFAULT 0,
+  PDFAppendDoc integer NOT NULL DEFAULT 0, PDFBackGroundDocFirstPage integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPrintFormMembers (MemberID integer PRIMARY KEY, MemberTypeID integer NOT NULL DEFAULT 0, MemberDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdPrintFormsSettings (FormID integer, MemberID integer, Sequence integer NOT NULL DEFAULT 0, PageDisplayParams varchar(50));
+INSERT INTO tdPrintForms (FormID, FormDesc, PageSize, Margins, Params) VALUES (6601, 'Auftragsbestätigung', 'A4;21;29,7', '2;1,5;1;1;cm', '')
+  ON CONFLICT DO NOTHING;
+ALTER TABLE tdCurrencies ADD COLUMN IF NOT EXISTS CurrSign varchar(10);
+INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, Name1, OrderDate, CurrUnit, Language, OrderState)
+  VALUES (6601, 'AB-6601', 2, 9470, 'Druckerei Beispiel', '2026-05-04', 'EUR', 'D', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, ProductID, Quantity, PosIndex, PosType, ProductNumber, Name1, Unit, Price, Turnover, TaxKey)
+  VALUES (660101, 6601, 9471, 2, 1, 1, 'P-9471', 'Druckwalze', 'Stk', 10, 20, 1) ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdPrintFormDocuments (FormID integer, LanguageID varchar(10), DivisionNr integer NOT NULL DEFAULT 0,
+  AddFooterText text, AddFooterTextPre text, PDFBackGroundDoc integer NOT NULL DEFAULT 0, PDFAppendDoc integer NOT NULL DEFAULT 0,
+  PDFBackGroundDocFirstPage integer NOT NULL DEFAULT 0);
+INSERT INTO tdPrintFormsMemberTypes (MemberTypeID, MemberTypeDesc) VALUES (4, 'Kopf'), (5, 'Fuß'), (99, 'Positionen') ON CONFLICT DO NOTHING;
+INSERT INTO tdPrintFormMembers (MemberID, MemberTypeID, MemberDesc) VALUES (660101, 4, 'Kopf'), (660102, 99, 'Positionen') ON CONFLICT DO NOTHING;
+INSERT INTO tdPrintFormsSettings (FormID, MemberID, Sequence)
+  SELECT 6601, m, s FROM (VALUES (660101, 1), (660102, 2)) v(m, s) WHERE NOT EXISTS (SELECT 1 FROM tdPrintFormsSettings WHERE FormID = 6601);
+INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, ActionID, ActionText, Params)
+  SELECT * FROM (VALUES (660101, 1, 1, 101, 'Auftrag $ORDERNUMBER$', 'ColWidth:100;RowHeight:1;'),
+    (660102, 1, 1, 0, 'Bezeichnung', 'ColWidth:100;RowHeight:0,5;'), (660102, 2, 1, 101, '$NAME1$', 'ColWidth:100;RowHeight:0,5;')) v(a, b, c, d, e, f)
+  WHERE NOT EXISTS (SELECT 1 FROM tdPrintFormsMemberContent WHERE MemberID IN (660101, 660102));
+
 -- 035 BusinessTasks.Base.MailProvider.Ews: the folders it makes for an Exchange mailbox carry a description.
 ALTER TABLE tdMailFolders ADD COLUMN IF NOT EXISTS MailFolderDesc varchar(255);
 -- left-out files (031 ProductAvailability): content 3102 shows the stock state of the product in
@@ -3213,3 +3330,25 @@ INSERT INTO tdCMSPayPal (ContentID, BusinessEMail, CurrencyCode, OrderIDStatusID
   VALUES (3101, 'shop@example.org', 'EUR', 32, -1, 'Bezahlen') ON CONFLICT DO NOTHING;
 ALTER TABLE tdCMSImages ADD COLUMN IF NOT EXISTS UseType integer NOT NULL DEFAULT 0;
 
+-- 069 FrontendSystem.AspReportCustomFields: the cf_* fields of the SmartReports on the sales,
+-- purchase and reminder data sources, answered before SmartReportField/GetDataValue.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
+  SELECT 'SmartReportField', 'GetDataValue', 1, i, 4, 'dorrador.FrontendSystem.AspReportCustomFields', 'dorrador.FrontendSystem.AspReportCustomFields.' || c
+  FROM (VALUES (1, 'EventSales'), (2, 'EventPurchase'), (3, 'EventGeneral')) v(i, c)
+  WHERE NOT EXISTS (SELECT 1 FROM tsSysEvents WHERE ActionCommand = 'dorrador.FrontendSystem.AspReportCustomFields');
+CREATE TABLE IF NOT EXISTS tdCountryPostals (CountryID varchar(10), DivisionNr integer NOT NULL DEFAULT 0, CountryPostal varchar(20));
+ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryPostal varchar(20);
+
+-- ---------------------------------------------------------------------------------------------
+-- 065 FrontendApp.ASPManufacturing: what the bill-of-materials tree reads of a component and its
+-- positions (the tree of component 9381 from 038's section).
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdComponents ADD COLUMN IF NOT EXISTS ComponentNumber varchar(50);
+ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS DescriptionText varchar(255), ADD COLUMN IF NOT EXISTS ComponentPosDecimals integer NOT NULL DEFAULT 0;
+ALTER TABLE tdComponentPosTypes ADD COLUMN IF NOT EXISTS TreeIconPath varchar(255);
+
+-- 114 BusinessTasks.PrintServices.OrderMailing: the receiver of a mailed sales order is the
+-- e-mail address of the order's address (order 11401 of customer 9470).
+INSERT INTO tdAddresses (AddressID, Name1, EMail) VALUES (11401, 'Druckerei Beispiel', 'einkauf@druckerei.example') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, AddressID, CurrUnit)
+  VALUES (11401, 'AB-11401', 2, 9470, 11401, 'EUR') ON CONFLICT DO NOTHING;

@@ -38,6 +38,8 @@ Public Class DataTypeFunctions
         wfINT = wfDataTypeInt
         wfNumeric = wfDataTypeNumber
         wfCStr = wfDataTypeString
+        prDataText = wfDataTypeString
+        prDataInt = wfDataTypeInt
         wfCInt = wfDataTypeInt
         wfCDate = wfDataTypeDateTime
         wfCCur = wfDataTypeNumber

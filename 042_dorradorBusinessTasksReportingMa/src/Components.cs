@@ -207,7 +207,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
                 {
                     foreach (DynamicObject Member in colMembers)
                     {
-                        if (string.Equals(Member.sProp("ReferenceNumber"), sReferenceNumber, StringComparison.CurrentCultureIgnoreCase))
+                        if (string.Equals(Member.get_sProp("ReferenceNumber"), sReferenceNumber, StringComparison.CurrentCultureIgnoreCase))
                         {
                             bAdd = true;
                             break;
@@ -224,32 +224,32 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
                     {
                         rsBody.AddNew();
                         rsBody[0].Value = lComponentID;
-                        rsBody[1].Value = Member.sProp("Level");
+                        rsBody[1].Value = Member.get_sProp("Level");
                         // A member's reference number is shown in red when its required base
                         // quantity is greater than the available quantity. An empty available
                         // quantity is treated as no shortfall.
-                        if (Member.sProp("DispoQuantity").bIsNotNullOrEmpty() && Member.cProp("CalcBaseQuantity") > Member.cProp("DispoQuantity"))
-                            rsBody[2].Value = "<div style='color:red'>" + Member.sProp("ReferenceNumber") + "</div>";
+                        if (Member.get_sProp("DispoQuantity").bIsNotNullOrEmpty() && Member["CalcBaseQuantity"] > Member["DispoQuantity"])
+                            rsBody[2].Value = "<div style='color:red'>" + Member.get_sProp("ReferenceNumber") + "</div>";
                         else
-                            rsBody[2].Value = Member.sProp("ReferenceNumber");
-                        rsBody[3].Value = Member.sProp("DescriptionText");
-                        rsBody[7].Value = Member.sProp("EANNumber");
-                        rsBody[8].Value = Member.sProp("CalcQuantity");
-                        rsBody[9].Value = Member.sProp("StockProofQuantity");
-                        rsBody[10].Value = Member.sProp("ComponentPosUnit");
-                        rsBody[4].Value = Member.sProp("Name1");
+                            rsBody[2].Value = Member.get_sProp("ReferenceNumber");
+                        rsBody[3].Value = Member.get_sProp("DescriptionText");
+                        rsBody[7].Value = Member.get_sProp("EANNumber");
+                        rsBody[8].Value = Member.get_sProp("CalcQuantity");
+                        rsBody[9].Value = Member.get_sProp("StockProofQuantity");
+                        rsBody[10].Value = Member.get_sProp("ComponentPosUnit");
+                        rsBody[4].Value = Member.get_sProp("Name1");
                         if (!mbShowResources)
-                            rsBody[6].Value = Member.sProp("Name2");
+                            rsBody[6].Value = Member.get_sProp("Name2");
                         // Only members of position type 3 that have a nonzero reference key are
                         // treated as work steps. That key is used as the work process ID for the
                         // time and resource lookups.
-                        if (Member.lProp("ComponentPosTypeID") == 3)
+                        if (Member.get_lProp("ComponentPosTypeID") == 3)
                         {
-                            int lWorkProcessID = Member.lProp("ReferenceKeyID");
+                            int lWorkProcessID = Member.get_lProp("ReferenceKeyID");
                             if (lWorkProcessID != 0)
                             {
                                 if (mbShowTimes)
-                                    mAddTimes(oClientInfo, lComponentID, lWorkProcessID, rsBody, Member.cProp("CalcQuantity"));
+                                    mAddTimes(oClientInfo, lComponentID, lWorkProcessID, rsBody, Member["CalcQuantity"]);
                                 if (mbShowResources)
                                     mAddResources(oClientInfo, lWorkProcessID, rsBody);
                             }

@@ -1,5 +1,6 @@
 using dorrador.BusinessTasks.Manufacturing.Components;
 using dorrador.BusinessTasks.Manufacturing.ProductionOrders;
+using Functions = dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
@@ -66,8 +67,8 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
             decCalculatedQuantity = 0;
 
             lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageBody);
-            stateIdRight = Functions.glGetProductionStateID(oClientInfo, true, BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.enumInVorgang, Functions.wfEnumProductionStateTypes.productionstate_logicpointRightEquals);
-            stateIdLeft = Functions.glGetProductionStateID(oClientInfo, true, BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.enumInVorgang, Functions.wfEnumProductionStateTypes.productionstate_logicpointLeft);
+            stateIdRight = Functions.glGetProductionStateID(oClientInfo, true, BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.enumInVorgang, Functions.wfEnumProductionStateTypes.wfStart);
+            stateIdLeft = Functions.glGetProductionStateID(oClientInfo, true, BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.enumInVorgang, Functions.wfEnumProductionStateTypes.wfEnd);
 
 
             // Erzeugt das Select-Statement
@@ -163,8 +164,8 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
             int stateIdLeft;
 
 
-            stateIdRight = Functions.glGetProductionStateID(oClientInfo, true, BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.enumInVorgang, Functions.wfEnumProductionStateTypes.productionstate_logicpointRightEquals);
-            stateIdLeft = Functions.glGetProductionStateID(oClientInfo, true, BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.enumInVorgang, Functions.wfEnumProductionStateTypes.productionstate_logicpointLeft);
+            stateIdRight = Functions.glGetProductionStateID(oClientInfo, true, BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.enumInVorgang, Functions.wfEnumProductionStateTypes.wfStart);
+            stateIdLeft = Functions.glGetProductionStateID(oClientInfo, true, BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.enumInVorgang, Functions.wfEnumProductionStateTypes.wfEnd);
 
             sTable = "tdProductionOrders as po " +
              "  left join tdProductionOrderStates pos1 " +

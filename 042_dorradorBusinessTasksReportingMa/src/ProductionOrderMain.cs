@@ -1,5 +1,6 @@
 using dorrador.BusinessTasks.Manufacturing.Components;
 using dorrador.BusinessTasks.Manufacturing.ProductionOrders;
+using Functions = dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;

@@ -6,6 +6,7 @@ using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.BusinessTasks.Manufacturing.Components;
 using dorrador.BusinessTasks.Manufacturing.ProductionOrders;
+using Functions = dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions;
 
 
 namespace dorrador.BusinessTasks.Reporting.Manufacturing

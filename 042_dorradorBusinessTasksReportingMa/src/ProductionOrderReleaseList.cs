@@ -47,8 +47,8 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 			// Seitenlänge holen
 			lPageLength = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfEPS_SubPage);
 
-			int lStateOPENID = dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.glGetProductionStateID(oClientInfo,true, dorrador.BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.wfECPT_Productions, dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.wfEnumProductionStateTypes.En_ProductionState_Released_OPEN);
-			int lStateFinishedContainerID = dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.glGetProductionStateID(oClientInfo,true, dorrador.BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.wfECPT_Productions, dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.wfEnumProductionStateTypes.En_ProductionState_Finished);
+			int lStateOPENID = dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.glGetProductionStateID(oClientInfo,true, dorrador.BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.wfECPT_Productions, dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.wfEnumProductionStateTypes.wfRelease);
+			int lStateFinishedContainerID = dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.glGetProductionStateID(oClientInfo,true, dorrador.BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.wfECPT_Productions, dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.wfEnumProductionStateTypes.wfEnd);
 			// Felder
 			sFields = "po.ProductionOrderID as EntityProductionOrders, " +
 				"min(po.OrderNumber), " +
@@ -107,12 +107,12 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
                 // Convert quantites to target unit
                 if(rsDBData.get_Fields("HIDDENBaseUnit").sValue != rsDBData.get_Fields("ComponentUnit").sValue)
                 {
-                    ProductUnit.gbConvertToTargetUnit(oClientInfo, rsDBData.get_Fields("StartQuantity").cValue, rsDBData.get_Fields("ComponentUnit").sValue, rsDBData.get_Fields("HIDDENProductID").lValue, out cTempValue);
+                    ProductUnit.gbConvertToTargetUnit(oClientInfo, rsDBData.get_Fields("StartQuantity").cValue, rsDBData.get_Fields("ComponentUnit").sValue, rsDBData.get_Fields("HIDDENProductID").lValue, ref cTempValue);
                     rsDBData.get_Fields("StartQuantity").Value = cTempValue;
                 }
 			    if(rsDBData.get_Fields("HIDDENBaseUnit").sValue != rsDBData.get_Fields("ComponentUnit").sValue)
 			    {
-                    ProductUnit.gbConvertToTargetUnit(oClientInfo, rsDBData.get_Fields("EndQuantity").cValue, rsDBData.get_Fields("ComponentUnit").sValue, rsDBData.get_Fields("HIDDENProductID").lValue, out cTempValue);
+                    ProductUnit.gbConvertToTargetUnit(oClientInfo, rsDBData.get_Fields("EndQuantity").cValue, rsDBData.get_Fields("ComponentUnit").sValue, rsDBData.get_Fields("HIDDENProductID").lValue, ref cTempValue);
                     rsDBData.get_Fields("EndQuantity").Value = cTempValue;
 			    }
                 rsDBData.MoveNext();
@@ -135,8 +135,8 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 			int lCount;
 			string sClause, sTables, sGroupBy;
 
-			int lStateOPENID = dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.glGetProductionStateID(oClientInfo,true, dorrador.BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.wfECPT_Productions, dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.wfEnumProductionStateTypes.En_ProductionState_Released_OPEN);
-			int lStateFinishedContainerID = dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.glGetProductionStateID(oClientInfo,true, dorrador.BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.wfECPT_Productions, dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.wfEnumProductionStateTypes.En_ProductionState_Finished);
+			int lStateOPENID = dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.glGetProductionStateID(oClientInfo,true, dorrador.BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.wfECPT_Productions, dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.wfEnumProductionStateTypes.wfRelease);
+			int lStateFinishedContainerID = dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.glGetProductionStateID(oClientInfo,true, dorrador.BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.wfECPT_Productions, dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.wfEnumProductionStateTypes.wfEnd);
 
 			sTables = "tdProductionOrders as po " +
 				"  inner join tdProductionOrderStates pos1 " +

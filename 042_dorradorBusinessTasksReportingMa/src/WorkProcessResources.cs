@@ -88,7 +88,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
             {
                 // Infotext für GroupHeader
                 var lRsG = XmlFunctions.glGetXMLTextValue(sParams, "RptGroupValue", 0);
-                return "$EntityResources$" + Entities.gsGetEntityDesc(oClientInfo, 9500, lRsG);
+                return "$EntityResources$" + Entities.gsGetEntityDesc(oClientInfo, Entities.gsGetEntityName(oClientInfo, 9500), lRsG);
             }
             else
                 return string.Empty;

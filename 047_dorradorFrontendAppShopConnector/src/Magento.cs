@@ -6,6 +6,7 @@ using dorrador.FrontendApp.ShopConnectorMagento.V2_3.Entities.Order;
 using dorrador.FrontendApp.ShopConnectorMagento.V2_3.Entities.Product;
 using dorrador.FrontendApp.ShopConnectorMagento.V2_3.Tools;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;

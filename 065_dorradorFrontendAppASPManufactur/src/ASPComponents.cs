@@ -2,7 +2,7 @@ using System;
 using dorrador.BusinessTasks.Base.ProductUnits;
 using dorrador.BusinessTasks.Manufacturing.Components;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.PublicEnums;
+using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;

@@ -1,4 +1,5 @@
 using System;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using System.Linq;
 using System.Web;
 using dorrador.Sys.Data;
@@ -40,11 +41,11 @@ namespace dorrador.FrontendApp.ASPManufacturing
 
             return (
                 // Pos
-                XmlFunctions.gsXMLEncode(oRSProductionOrderPos.Fields("DescriptionText").sValue)
+                XmlFunctions.gsXMLEncode(oRSProductionOrderPos.get_Fields("DescriptionText").sValue)
 
                 // Mengenangabe
-                + " " + DataTypeFunctions.gsFormatNumber(oRSProductionOrderPos.Fields("ComponentBaseQuantity").cValue, oRSProductionOrderPos.Fields("ComponentPosDecimals").lValue)
-                + " " + XmlFunctions.gsXMLEncode(oRSProductionOrderPos.Fields("ComponentPosUnit").sValue)
+                + " " + DataTypeFunctions.gsFormatNumber(oRSProductionOrderPos.get_Fields("ComponentBaseQuantity").cValue, oRSProductionOrderPos.get_Fields("ComponentPosDecimals").lValue)
+                + " " + XmlFunctions.gsXMLEncode(oRSProductionOrderPos.get_Fields("ComponentPosUnit").sValue)
             );
         }
 
@@ -85,8 +86,8 @@ namespace dorrador.FrontendApp.ASPManufacturing
 
             sOutputXML +=
             "<TreeViewNode>" + StringFunctions.vbCrLf() +
-            "<ID>" + oRSProductionOrders.Fields("ProductionOrderID").sValue + "</ID>" + StringFunctions.vbCrLf() +
-            "<Text>" + XmlFunctions.gsXMLEncode(oRSProductionOrders.Fields("OrderNumber").sValue) + " - " + XmlFunctions.gsXMLEncode(oRSProductionOrders.Fields("DescriptionText").sValue) + "</Text>" + StringFunctions.vbCrLf();
+            "<ID>" + oRSProductionOrders.get_Fields("ProductionOrderID").sValue + "</ID>" + StringFunctions.vbCrLf() +
+            "<Text>" + XmlFunctions.gsXMLEncode(oRSProductionOrders.get_Fields("OrderNumber").sValue) + " - " + XmlFunctions.gsXMLEncode(oRSProductionOrders.get_Fields("DescriptionText").sValue) + "</Text>" + StringFunctions.vbCrLf();
 
 
             if (bContextMenu)
@@ -135,10 +136,10 @@ namespace dorrador.FrontendApp.ASPManufacturing
             while (!oRSProductionOrders.EOF)
             {
                 cOutputXML.bAppend("<TreeViewNode>" + StringFunctions.vbCrLf() +
-                                    "<ID>" + oRSProductionOrders.Fields("ProductionOrderID").sValue);
+                                    "<ID>" + oRSProductionOrders.get_Fields("ProductionOrderID").sValue);
                 cOutputXML.bAppend("</ID>" + StringFunctions.vbCrLf() +
                                         "<Text>");
-                cOutputXML.bAppend(XmlFunctions.gsXMLEncode(oRSProductionOrders.Fields("OrderNumber").sValue) + " - " + XmlFunctions.gsXMLEncode(oRSProductionOrders.Fields("DescriptionText").sValue));
+                cOutputXML.bAppend(XmlFunctions.gsXMLEncode(oRSProductionOrders.get_Fields("OrderNumber").sValue) + " - " + XmlFunctions.gsXMLEncode(oRSProductionOrders.get_Fields("DescriptionText").sValue));
                 
                 cOutputXML.bAppend("</Text><Data></Data>" + StringFunctions.vbCrLf());
 
@@ -148,7 +149,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
 
 
                 // Prüfen, ob es Unternodes für den Pos gibt
-                cSubOutputXML.bAppend(sGetProductionOrderSubNodes(oClientInfo, oRSProductionOrders.Fields("ProductionOrderID").lValue, bContextMenu));
+                cSubOutputXML.bAppend(sGetProductionOrderSubNodes(oClientInfo, oRSProductionOrders.get_Fields("ProductionOrderID").lValue, bContextMenu));
 
 
                 cOutputXML.bAppend(cSubOutputXML.sString);
@@ -231,8 +232,8 @@ namespace dorrador.FrontendApp.ASPManufacturing
             while (!oRSProductionOrderPos.EOF)
             {
                 // welche die Status Extern-Produzieren oder Extern Bearbeitung haben , sind im Erzeugnistree in der Farbe grün (anstatt rot) zu markieren.
-                if (dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.gbIsExternalProduction(oClientInfo, oRSProductionOrderPos.Fields("ExternalProduction").lValue) 
-                    || dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.gbIsExternalProductionInformation(oClientInfo, oRSProductionOrderPos.Fields("ExternalProduction").lValue))
+                if (dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.gbIsExternalProduction(oClientInfo, oRSProductionOrderPos.get_Fields("ExternalProduction").lValue) 
+                    || dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.gbIsExternalProductionInformation(oClientInfo, oRSProductionOrderPos.get_Fields("ExternalProduction").lValue))
                 {
                     sExternalProductionCSS = "lightred";
                     sNormalCSSColor = "green";
@@ -250,25 +251,25 @@ namespace dorrador.FrontendApp.ASPManufacturing
                 // base quantity scaled by the quantity passed down from the parent.
                 if(cViewQuantity < 0)
                     cPosQuantity = ProductionTools.gcGetProductionOrderOverallStateQuantity(oClientInfo,
-                                                oRSProductionOrderPos.Fields("ProductionOrderID").lValue,
-                                                oRSProductionOrderPos.Fields("ProductionOrderPosID").lValue,
-                                                0, oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue);
+                                                oRSProductionOrderPos.get_Fields("ProductionOrderID").lValue,
+                                                oRSProductionOrderPos.get_Fields("ProductionOrderPosID").lValue,
+                                                0);
                 else
-                    cPosQuantity = oRSProductionOrderPos.Fields("ComponentBaseQuantity").cValue * cViewQuantity;
+                    cPosQuantity = oRSProductionOrderPos.get_Fields("ComponentBaseQuantity").cValue * cViewQuantity;
 
 
                 // Umrechung in diejenige Einheit, wie im Artikelposten eingegeben wurde
-                if (oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue == 1 || oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue == 2)
-                    ProductUnit.gbConvertToTargetUnit(oClientInfo, cPosQuantity, oRSProductionOrderPos.Fields("ComponentPosUnit").sValue, oRSProductionOrderPos.Fields("ReferenceKeyID").lValue, ref cPosBaseQuantity);
+                if (oRSProductionOrderPos.get_Fields("ComponentPosTypeID").lValue == 1 || oRSProductionOrderPos.get_Fields("ComponentPosTypeID").lValue == 2)
+                    ProductUnit.gbConvertToTargetUnit(oClientInfo, cPosQuantity, oRSProductionOrderPos.get_Fields("ComponentPosUnit").sValue, oRSProductionOrderPos.get_Fields("ReferenceKeyID").lValue, ref cPosBaseQuantity);
                 else
                     cPosBaseQuantity = cPosQuantity;
                 
 
                 // sNumberString preparieren
-                sNumberString = DataTypeFunctions.gsFormatNumber(cPosBaseQuantity, oRSProductionOrderPos.Fields("ComponentPosDecimals").lValue);
+                sNumberString = DataTypeFunctions.gsFormatNumber(cPosBaseQuantity, oRSProductionOrderPos.get_Fields("ComponentPosDecimals").lValue);
                 // Type 3 is counted in times ("mal") instead of a unit.
-                if (oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue != 3)
-                    sNumberString += " " + XmlFunctions.gsXMLEncode(oRSProductionOrderPos.Fields("ComponentPosUnit").sValue);
+                if (oRSProductionOrderPos.get_Fields("ComponentPosTypeID").lValue != 3)
+                    sNumberString += " " + XmlFunctions.gsXMLEncode(oRSProductionOrderPos.get_Fields("ComponentPosUnit").sValue);
                 else
                     sNumberString += " "+"mal";
 
@@ -276,19 +277,19 @@ namespace dorrador.FrontendApp.ASPManufacturing
                 // A stock check runs only for types 1 and 2 and only when lStockProofType is above
                 // 0. These are the same types whose quantity was converted, so stock and demand
                 // are compared in the same unit.
-                if ((oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue == 1 || oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue == 2) && lStockProofType > 0)
+                if ((oRSProductionOrderPos.get_Fields("ComponentPosTypeID").lValue == 1 || oRSProductionOrderPos.get_Fields("ComponentPosTypeID").lValue == 2) && lStockProofType > 0)
                 {
                     cStockQuantity = ProductionTools.gcGetProductStock(oClientInfo,
-                                                            oRSProductionOrderPos.Fields("ReferenceKeyID").lValue,
-                                                            oRSProductionOrderPos.Fields("ReferenceKeyVariantID").lValue,
+                                                            oRSProductionOrderPos.get_Fields("ReferenceKeyID").lValue,
+                                                            oRSProductionOrderPos.get_Fields("ReferenceKeyVariantID").lValue,
                                                             dtStockProofDate, lStockProofType,
-                                                            oRSProductionOrderPos.Fields("ProductionOrderID").lValue,
-                                                            oRSProductionOrderPos.Fields("ProductionOrderPosID").lValue);
+                                                            oRSProductionOrderPos.get_Fields("ProductionOrderID").lValue,
+                                                            oRSProductionOrderPos.get_Fields("ProductionOrderPosID").lValue);
 
                     // A shortage is shown only when stock falls below the converted quantity.
                     // ExternalProduction 11 never colours as a shortage. External positions use
                     // lightred and green instead of red and black.
-                    if (cStockQuantity < cPosBaseQuantity && oRSProductionOrderPos.Fields("ExternalProduction").lValue != 11)
+                    if (cStockQuantity < cPosBaseQuantity && oRSProductionOrderPos.get_Fields("ExternalProduction").lValue != 11)
                         sStockQuantityColor = sExternalProductionCSS;
                     else
                         sStockQuantityColor = sNormalCSSColor;
@@ -301,15 +302,15 @@ namespace dorrador.FrontendApp.ASPManufacturing
                 }
 
 
-                lPORefID = oRSProductionOrderPos.Fields("ReferenceProductionOrderID").lValue;
+                lPORefID = oRSProductionOrderPos.get_Fields("ReferenceProductionOrderID").lValue;
 
 
                 // The node ID is order-position-parent-parentPos. lParentPosID is the position
                 // that referenced this order, or 0 in the top tree. It keeps IDs apart when the
                 // same referenced order appears under several positions.
                 cOutputXML.bAppend("<TreeViewNode>" + StringFunctions.vbCrLf() +
-                                    "<ID>" + oRSProductionOrderPos.Fields("ProductionOrderID").sValue + "-" + oRSProductionOrderPos.Fields("ProductionOrderPosID").sValue);
-                cOutputXML.bAppend("-" + oRSProductionOrderPos.Fields("ParentID").sValue);
+                                    "<ID>" + oRSProductionOrderPos.get_Fields("ProductionOrderID").sValue + "-" + oRSProductionOrderPos.get_Fields("ProductionOrderPosID").sValue);
+                cOutputXML.bAppend("-" + oRSProductionOrderPos.get_Fields("ParentID").sValue);
                 cOutputXML.bAppend("-" + lParentPosID);
                 // The label markup is XML-encoded, so the HTML travels as text inside the Text
                 // element and is not read as XML child elements.
@@ -333,29 +334,29 @@ namespace dorrador.FrontendApp.ASPManufacturing
                     // sRefNr is encoded twice here, once inside the outer encode, while the type
                     // number and description are encoded inside as well. Changing this nesting
                     // changes how these parts reach the client.
-                    cOutputXML.bAppend(XmlFunctions.gsXMLEncode(sRefNr + XmlFunctions.gsXMLEncode(dorrador.BusinessTasks.Manufacturing.Components.Functions.gsGetTypeNumber(oClientInfo, oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue, oRSProductionOrderPos.Fields("ReferenceKeyID").lValue)) + " " + XmlFunctions.gsXMLEncode(oRSProductionOrderPos.Fields("DescriptionText").sValue)) + " " + sNumberString);
+                    cOutputXML.bAppend(XmlFunctions.gsXMLEncode(sRefNr + XmlFunctions.gsXMLEncode(dorrador.BusinessTasks.Manufacturing.Components.Functions.gsGetTypeNumber(oClientInfo, oRSProductionOrderPos.get_Fields("ComponentPosTypeID").lValue, oRSProductionOrderPos.get_Fields("ReferenceKeyID").lValue)) + " " + XmlFunctions.gsXMLEncode(oRSProductionOrderPos.get_Fields("DescriptionText").sValue)) + " " + sNumberString);
                  
 
                     if (bViewStockQuantity)
-                        cOutputXML.bAppend(" (" + DataTypeFunctions.gsFormatNumber(cStockQuantity, oRSProductionOrderPos.Fields("ComponentPosDecimals").lValue) + " " + oRSProductionOrderPos.Fields("ComponentPosUnit").sValue + ")");
+                        cOutputXML.bAppend(" (" + DataTypeFunctions.gsFormatNumber(cStockQuantity, oRSProductionOrderPos.get_Fields("ComponentPosDecimals").lValue) + " " + oRSProductionOrderPos.get_Fields("ComponentPosUnit").sValue + ")");
 
                     cOutputXML.bAppend(XmlFunctions.gsXMLEncode("</DIV>"));
                 }
                 else
                 {
                     // Mengenangabe nicht bei Textpos
-                    if (oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue != 4)
+                    if (oRSProductionOrderPos.get_Fields("ComponentPosTypeID").lValue != 4)
                         cOutputXML.bAppend(XmlFunctions.gsXMLEncode("<DIV style='color:"+ sStockQuantityColor + "'>"));
                     else
                         sNumberString = "";
 
-                    cOutputXML.bAppend(XmlFunctions.gsXMLEncode(dorrador.BusinessTasks.Manufacturing.Components.Functions.gsGetTypeNumber(oClientInfo, oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue, oRSProductionOrderPos.Fields("ReferenceKeyID").lValue)) + " " + XmlFunctions.gsXMLEncode(oRSProductionOrderPos.Fields("DescriptionText").sValue) + " " + sNumberString);
+                    cOutputXML.bAppend(XmlFunctions.gsXMLEncode(dorrador.BusinessTasks.Manufacturing.Components.Functions.gsGetTypeNumber(oClientInfo, oRSProductionOrderPos.get_Fields("ComponentPosTypeID").lValue, oRSProductionOrderPos.get_Fields("ReferenceKeyID").lValue)) + " " + XmlFunctions.gsXMLEncode(oRSProductionOrderPos.get_Fields("DescriptionText").sValue) + " " + sNumberString);
                     
                     if (bViewStockQuantity)
-                        cOutputXML.bAppend(" (" + DataTypeFunctions.gsFormatNumber(cStockQuantity, oRSProductionOrderPos.Fields("ComponentPosDecimals").lValue) + " " + oRSProductionOrderPos.Fields("ComponentPosUnit").sValue + ")");
+                        cOutputXML.bAppend(" (" + DataTypeFunctions.gsFormatNumber(cStockQuantity, oRSProductionOrderPos.get_Fields("ComponentPosDecimals").lValue) + " " + oRSProductionOrderPos.get_Fields("ComponentPosUnit").sValue + ")");
               
 
-                    if (oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue != 4)
+                    if (oRSProductionOrderPos.get_Fields("ComponentPosTypeID").lValue != 4)
                         cOutputXML.bAppend(XmlFunctions.gsXMLEncode("</DIV>"));
                 }
 
@@ -366,14 +367,14 @@ namespace dorrador.FrontendApp.ASPManufacturing
 
                 // Data carries the type and the referenced order ID separated by "$%$". The client
                 // splits on this marker, so the order of the values must stay as it is.
-                cOutputXML.bAppend("<Data>" + oRSProductionOrderPos.Fields("ComponentPosTypeID").sValue + "$%$" + oRSProductionOrderPos.Fields("ReferenceProductionOrderID").sValue + "</Data>" + StringFunctions.vbCrLf());
+                cOutputXML.bAppend("<Data>" + oRSProductionOrderPos.get_Fields("ComponentPosTypeID").sValue + "$%$" + oRSProductionOrderPos.get_Fields("ReferenceProductionOrderID").sValue + "</Data>" + StringFunctions.vbCrLf());
 
 
                 if (bContextMenu)
                 {
                     // The context menu name is "Context" plus the entity name of the position
                     // type, taken from the cached lookup.
-                    string sEntityName = DataMethods.gsGetDBValueCache(oClientInfo, "EntityName", "tdComponentPosTypes", "ComponentPosTypeID=" + oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    string sEntityName = DataMethods.gsGetDBValueCache(oClientInfo, "EntityName", "tdComponentPosTypes", "ComponentPosTypeID=" + oRSProductionOrderPos.get_Fields("ComponentPosTypeID").lValue, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     cOutputXML.bAppend("<ContextMenu>Context" + sEntityName + "</ContextMenu>");
                 }
 
@@ -386,35 +387,35 @@ namespace dorrador.FrontendApp.ASPManufacturing
                 if (lPORefID == 0) // kein referenziertes Erzeugnis
                 {
                     // Beziehungen an untergeordnete Komponenten, deren Daten dann in den selben Tree geschrieben werden
-                    if (oRSProductionOrderPos.Fields("SubProductionOrderPosID").lValue != 0)
+                    if (oRSProductionOrderPos.get_Fields("SubProductionOrderPosID").lValue != 0)
                         cSubOutputXML.bAppend(sGetProductionOrderPosNodes(oClientInfo,
-                                                                            oRSProductionOrderPos.Fields("ProductionOrderPosID").lValue,
+                                                                            oRSProductionOrderPos.get_Fields("ProductionOrderPosID").lValue,
                                                                             false,
                                                                             lParentPosID,
                                                                             bContextMenu,
                                                                             bRefPA,
                                                                             bWithBaseQuantity,
                                                                             lStockProofType,
-                                                                            cViewQuantity * oRSProductionOrderPos.Fields("ComponentBaseQuantity").cValue,
+                                                                            cViewQuantity * oRSProductionOrderPos.get_Fields("ComponentBaseQuantity").cValue,
                                                                             dtStockProofDate));
                 }
                 else // ein referenziertes Erzeugnis
                 {
                     // neues Erzeugnis mit eigenen Produktionsorders
                     cSubOutputXML.bAppend(sGetProductionOrderPosNodes(oClientInfo,
-                                                                        oRSProductionOrderPos.Fields("ReferenceProductionOrderID").lValue,
+                                                                        oRSProductionOrderPos.get_Fields("ReferenceProductionOrderID").lValue,
                                                                         true,
-                                                                        oRSProductionOrderPos.Fields("ProductionOrderPosID").lValue,
+                                                                        oRSProductionOrderPos.get_Fields("ProductionOrderPosID").lValue,
                                                                         bContextMenu,
                                                                         true,
                                                                         bWithBaseQuantity,
                                                                         lStockProofType,
-                                                                        cViewQuantity * oRSProductionOrderPos.Fields("ComponentBaseQuantity").cValue,
+                                                                        cViewQuantity * oRSProductionOrderPos.get_Fields("ComponentBaseQuantity").cValue,
                                                                         dtStockProofDate));
                 }
 
 
-                string sIconPath = ASPComponents.sGetIconPath(oClientInfo, oRSProductionOrderPos.Fields("ComponentPosTypeID").lValue);
+                string sIconPath = ASPComponents.sGetIconPath(oClientInfo, oRSProductionOrderPos.get_Fields("ComponentPosTypeID").lValue);
                 if (sIconPath.bIsNotNullOrEmpty())
                 {
                     // A position with child nodes gets the "NoExpand" variant of its icon. A
@@ -480,8 +481,8 @@ namespace dorrador.FrontendApp.ASPManufacturing
                 cOutputXML.bAppend("<wfTreeView>");
 
             cOutputXML.bAppend("<TreeViewNode>" + StringFunctions.vbCrLf() +
-            "<ID>" + oRSProductionOrders.Fields("ProductionOrderID").sValue + "</ID>" + StringFunctions.vbCrLf() +
-            "<Text>" + XmlFunctions.gsXMLEncode(oRSProductionOrders.Fields("OrderNumber").sValue) + " - " + XmlFunctions.gsXMLEncode(oRSProductionOrders.Fields("DescriptionText").sValue) + "</Text>" + StringFunctions.vbCrLf());
+            "<ID>" + oRSProductionOrders.get_Fields("ProductionOrderID").sValue + "</ID>" + StringFunctions.vbCrLf() +
+            "<Text>" + XmlFunctions.gsXMLEncode(oRSProductionOrders.get_Fields("OrderNumber").sValue) + " - " + XmlFunctions.gsXMLEncode(oRSProductionOrders.get_Fields("DescriptionText").sValue) + "</Text>" + StringFunctions.vbCrLf());
 
 
             if (bContextMenu)

@@ -1,6 +1,6 @@
 using System;
 using System.Linq;
-
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
@@ -15,6 +15,7 @@ using System.Windows.Forms;
 
 namespace dorrador.FrontendApp.ASPManufacturing
 {
+    using Print = dorrador.FrontendApp.Print.Print;
     /// <summary>
     /// Holds one print layout: its own fields in a DynamicObject and its report positions, loaded
     /// in OrderIndex order by gbLoad.
@@ -104,7 +105,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
             // order.
             if (bShowSubOrders)
             {
-                colComponents = BusinessTasks.Manufacturing.ProductionOrders.Functions.gcolGetPlainProductionOrderMembers(oClientInfo, lProductionOrderID, lProductionOrderPosID, cPrintQuantity, BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosTypePosInvoicable, true, false, false, true);
+                colComponents = BusinessTasks.Manufacturing.ProductionOrders.Functions.gcolGetPlainProductionOrderMembers(oClientInfo, lProductionOrderID, lProductionOrderPosID, cPrintQuantity, 0, true, false, false, true, 0, DateTime.MinValue);
                 if (colComponents != null)
                 {
                     for (int i = 0; i <= colComponents.Count() - 1; i++)
@@ -190,7 +191,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                         // quantity 5 with ComponentPosBaseQuantity 2 prints the sub-order for 10.
                         // A cycle of references would never end.
                         if (oComponent.get_lProp("ReferenceProductionOrderID", 0) != 0)
-                            gsGetPrintHTML(oClientInfo, bShowSubOrders, oComponent.get_lProp("ReferenceProductionOrderID", 0), ref oPrint, cPrintQuantity * oComponent.get_cProp("ComponentPosBaseQuantity", 0M));
+                            gsGetPrintHTML(oClientInfo, bShowSubOrders, oComponent.get_lProp("ReferenceProductionOrderID", 0), ref oPrint, cPrintQuantity * oComponent["ComponentPosBaseQuantity", 0M]);
                     }
                 }
             }
@@ -198,7 +199,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
             {
                 // Called with the sub-order flag false. Components are only used below to find
                 // referenced orders for the order-level report.
-                colComponents = BusinessTasks.Manufacturing.ProductionOrders.Functions.gcolGetPlainProductionOrderMembers(oClientInfo, lProductionOrderID, lProductionOrderPosID, cPrintQuantity, BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosTypePosInvoicable, false, false, false, true);
+                colComponents = BusinessTasks.Manufacturing.ProductionOrders.Functions.gcolGetPlainProductionOrderMembers(oClientInfo, lProductionOrderID, lProductionOrderPosID, cPrintQuantity, 0, false, false, false, true, 0, DateTime.MinValue);
                 foreach (ProductionOrderPrintPosDesign oPrintPosDesign in this.PrintPositions)
                 {
                     rsComponents = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdCustomReports", "ReportID=" + oPrintPosDesign.oMember.get_lProp("ReportID", 0), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);

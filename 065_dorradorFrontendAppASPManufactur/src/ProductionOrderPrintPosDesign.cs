@@ -1,5 +1,5 @@
 using System;
-
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Data;
 using dorrador.Sys.Xml;
 using dorrador.Sys.Main;

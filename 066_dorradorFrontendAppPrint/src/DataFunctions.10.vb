@@ -86,11 +86,11 @@ Partial Public Class DataFunctions
 
         ' PageSize must hold at least three ";"-separated values. Index 1 is width and index 2 is
         ' height. Commas become dots so CSS reads them as decimals.
-        sWidthValue = StringFunctions.Split(DataMethods.gsGetDBValue(oClientInfo, "PageSize", "tdPrintForms", "FormID=" & DataTypeFunctions.glCInt(sFormID), "", PublicEnums.wfEnumDataSources.wfDataSourceData), ";")(1)
+        sWidthValue = StringFunctions.Split(DataMethods.gsGetDBValue(oClientInfo, "PageSize", "tdPrintForms", "FormID=" & DataTypeFunctions.glCInt(sFormID), "", wfEnumDataSources.wfDataSourceData), ";")(1)
         msWidth = StringFunctions.Replace(sWidthValue, ",", ".") & sPDFHeight
-        msHeight = StringFunctions.Replace(StringFunctions.Split(DataMethods.gsGetDBValue(oClientInfo, "PageSize", "tdPrintForms", "FormID=" & DataTypeFunctions.glCInt(sFormID), "", PublicEnums.wfEnumDataSources.wfDataSourceData), ";")(2), ",", ".") & sPDFHeight
+        msHeight = StringFunctions.Replace(StringFunctions.Split(DataMethods.gsGetDBValue(oClientInfo, "PageSize", "tdPrintForms", "FormID=" & DataTypeFunctions.glCInt(sFormID), "", wfEnumDataSources.wfDataSourceData), ";")(2), ",", ".") & sPDFHeight
 
-        msPagePadding = DataMethods.gsGetDBValueCache(oClientInfo, "Margins", "tdPrintForms", "FormID=" & DataTypeFunctions.glCInt(sFormID), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+        msPagePadding = DataMethods.gsGetDBValueCache(oClientInfo, "Margins", "tdPrintForms", "FormID=" & DataTypeFunctions.glCInt(sFormID), "", wfEnumDataSources.wfDataSourceData)
 
         ' Margins must hold at least five ";"-separated values: left, right, top, bottom, then a
         ' suffix appended to each. Fewer values throw here.
@@ -107,7 +107,7 @@ Partial Public Class DataFunctions
         ' 21 - 1.5 - 1.5 = "18cm".
         msThePageSectionWidth = StringFunctions.Replace(DataTypeFunctions.gsCStr(myVal(StringFunctions.Replace(sWidthValue, ",", ".")) - myVal(StringFunctions.Replace(StringFunctions.Left(msPadLeft, StringFunctions.Len(msPadLeft) - 2), ",", ".")) - myVal(StringFunctions.Replace(StringFunctions.Left(msPadRight, StringFunctions.Len(msPadRight) - 2), ",", "."))) + sPDFHeight, ",", ".")
 
-        Dim sFormParams As String = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintForms", "FormID=" & DataTypeFunctions.glCInt(sFormID), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+        Dim sFormParams As String = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintForms", "FormID=" & DataTypeFunctions.glCInt(sFormID), "", wfEnumDataSources.wfDataSourceData)
         Dim sDocID, sDocLink, sDocPrint As String
         Dim bDocPrint As Boolean = False
 

@@ -131,7 +131,7 @@ Partial Public Class DataFunctions
                     ' "20+30".
                     If InStr(1, sAktWidth, "*", vbTextCompare) > 0 Then
                         Dim dReplacementValue As Double = mnGetCrossWidth(nMemberId, nCol, nRow)
-                        sAktWidth = Replace(sAktWidth, "*", DataTypeFunctions.glCInt(dReplacementValue), vbTextCompare)
+                        sAktWidth = Replace(sAktWidth, "*", DataTypeFunctions.glCInt(dReplacementValue), False)
 
                         sAktWidth = DataTypeFunctions.gsCStr(ToolFunctions.mdGetSpanSumValue(sAktWidth))
 
@@ -327,15 +327,15 @@ Partial Public Class DataFunctions
                     Dim sCustHeight As String
 
                     Dim sCellPadding As String
-                    sCellPadding = Replace(ToolFunctions.gsGetTagValue(sAktParams, "CellPadding"), ",", ".", vbTextCompare)
+                    sCellPadding = Replace(ToolFunctions.gsGetTagValue(sAktParams, "CellPadding"), ",", ".", False)
 
                     If DataTypeFunctions.gcCCur(mdCalculatedMaxOffsetHeight) = 0 Then
                         Dim sRowHeightCached As String = ""
                         'if rowHeight of the first row of a rowspan-field is 2 or higher, do span check
-                        sRowHeightCached = Replace(ToolFunctions.gsGetTagValue(sAktParams, "RowHeight"), ",", ".", vbTextCompare)
+                        sRowHeightCached = Replace(ToolFunctions.gsGetTagValue(sAktParams, "RowHeight"), ",", ".", False)
                         ' Doubled separators are collapsed so the sum parser sees a single "+"
                         ' between values.
-                        sRowHeightCached = Replace(sRowHeightCached, "++", "+", vbTextCompare)
+                        sRowHeightCached = Replace(sRowHeightCached, "++", "+", False)
 
                         ' A RowHeight ending in "+" marks a field that spans further rows. The
                         ' heights of the next RowSpan-1 rows are appended and then summed. For
@@ -355,13 +355,13 @@ Partial Public Class DataFunctions
                                     sNextRowParams = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintFormsMemberContent", sSQLWhere, "", wfEnumDataSources.wfDataSourceData)
                                     Dim sNextRowheight As String = ""
                                     'values in db can be 2,05 but regionalsettings for comma in vb are 2.05
-                                    sNextRowheight = Replace(ToolFunctions.gsGetTagValue(sNextRowParams, "RowHeight"), ",", ".", vbTextCompare)
+                                    sNextRowheight = Replace(ToolFunctions.gsGetTagValue(sNextRowParams, "RowHeight"), ",", ".", False)
                                     sRowHeightCached += sNextRowheight
                                     If nRowspanCount > 2 Then
                                         For i = 2 To nRowspanCount - 1
                                             sSQLWhere = "MemberID=" & DataTypeFunctions.gsCStr(nMemberId) & " AND Row=" & DataTypeFunctions.gsCStr(nRow + i)
                                             sNextRowParams = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintFormsMemberContent", sSQLWhere, "", wfEnumDataSources.wfDataSourceData)
-                                            sNextRowheight = Replace(ToolFunctions.gsGetTagValue(sNextRowParams, "RowHeight"), ",", ".", vbTextCompare)
+                                            sNextRowheight = Replace(ToolFunctions.gsGetTagValue(sNextRowParams, "RowHeight"), ",", ".", False)
                                             sRowHeightCached = sRowHeightCached & "+" & sNextRowheight
                                         Next
                                     End If

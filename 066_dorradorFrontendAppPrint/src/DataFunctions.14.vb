@@ -104,11 +104,11 @@ Partial Public Class DataFunctions
         ElseIf lOrderDataType = wfEnOderDataType.Purchase Then
           oDataCodeCol.Add(oPurchaseOrder, "SalesOrder")
           If (oPurchaseOrder.Positions.lCount > 0) Then
-            oDataCodeCol.Add(oPurchaseOrder.Positions.oItem(lOrderPosCounter), "SalesOrderPos")
+            oDataCodeCol.Add(oPurchaseOrder.Positions.get_oItem(lOrderPosCounter), "SalesOrderPos")
           End If
           oDataCodeCol.Add(oPurchaseOrder, "PurchaseOrder")
           If (oPurchaseOrder.Positions.lCount > 0) Then
-            oDataCodeCol.Add(oPurchaseOrder.Positions.oItem(lOrderPosCounter), "PurchaseOrderPos")
+            oDataCodeCol.Add(oPurchaseOrder.Positions.get_oItem(lOrderPosCounter), "PurchaseOrderPos")
           End If
         End If
         oDataCodeCol.Add(moBodyRs, "BodyRecordset")
@@ -240,7 +240,7 @@ Partial Public Class DataFunctions
                 If lOrderDataType = wfEnOderDataType.Sales Then
                   oCurrOrderPos = oSalesOrder.Positions.oItem(lOrderPosCounter).oMember
                 Else
-                  oCurrOrderPos = oPurchaseOrder.Positions.oItem(lOrderPosCounter).oMember
+                  oCurrOrderPos = oPurchaseOrder.Positions.get_oItem(lOrderPosCounter).oMember
                 End If
 
                 If (oCurrOrderPos.lProp("PosDeleted") <> 0) Or (oCurrOrderPos.lProp("PosType") = 6) Then
@@ -255,7 +255,7 @@ Partial Public Class DataFunctions
                     If lOrderDataType = wfEnOderDataType.Sales Then
                       oCurrOrderPos = oSalesOrder.Positions.oItem(lOrderPosCounter).oMember
                     Else
-                      oCurrOrderPos = oPurchaseOrder.Positions.oItem(lOrderPosCounter).oMember
+                      oCurrOrderPos = oPurchaseOrder.Positions.get_oItem(lOrderPosCounter).oMember
                     End If
                   Loop
                 End If
@@ -275,7 +275,7 @@ Partial Public Class DataFunctions
                 If lOrderDataType = wfEnOderDataType.Sales Then
                   oCurrOrderPos = oSalesOrder.Positions.oItem(lOrderPosCounter).oMember
                 Else
-                  oCurrOrderPos = oPurchaseOrder.Positions.oItem(lOrderPosCounter).oMember
+                  oCurrOrderPos = oPurchaseOrder.Positions.get_oItem(lOrderPosCounter).oMember
                 End If
               Else
                 If lOrderPosCounter = lStartPos Then
@@ -292,7 +292,7 @@ Partial Public Class DataFunctions
               If lOrderDataType = wfEnOderDataType.Sales Then
                 oCurrOrderPos = oSalesOrder.Positions.oItem(lOrderPosCounter).oMember
               Else
-                oCurrOrderPos = oPurchaseOrder.Positions.oItem(lOrderPosCounter).oMember
+                oCurrOrderPos = oPurchaseOrder.Positions.get_oItem(lOrderPosCounter).oMember
               End If
 
             Case "MOVEPREVIOUS" '=========================================================================================================================
@@ -302,7 +302,7 @@ Partial Public Class DataFunctions
                 If lOrderDataType = wfEnOderDataType.Sales Then
                   oCurrOrderPos = oSalesOrder.Positions.oItem(lOrderPosCounter).oMember
                 Else
-                  oCurrOrderPos = oPurchaseOrder.Positions.oItem(lOrderPosCounter).oMember
+                  oCurrOrderPos = oPurchaseOrder.Positions.get_oItem(lOrderPosCounter).oMember
                 End If
 
                 If (oCurrOrderPos.lProp("PosDeleted") <> 0) Or (oCurrOrderPos.lProp("PosType") = 6) Then
@@ -314,7 +314,7 @@ Partial Public Class DataFunctions
                     If lOrderDataType = wfEnOderDataType.Sales Then
                       oCurrOrderPos = oSalesOrder.Positions.oItem(lOrderPosCounter).oMember
                     Else
-                      oCurrOrderPos = oPurchaseOrder.Positions.oItem(lOrderPosCounter).oMember
+                      oCurrOrderPos = oPurchaseOrder.Positions.get_oItem(lOrderPosCounter).oMember
                     End If
                   Loop
                 End If
@@ -371,18 +371,18 @@ Partial Public Class DataFunctions
                 Case wfEnOderDataType.Sales
                   ' Tax values come from the current tax entry. For any other order data type
                   ' the result stays "".
-                  sDataCodeText = DataTypeFunctions.gsFormatNumber(oCurrSalesTax.cTaxValue)
+                  sDataCodeText = DataTypeFunctions.gsFormatNumber(oCurrSalesTax.cTaxValue, 2)
                 Case wfEnOderDataType.Purchase
-                  sDataCodeText = DataTypeFunctions.gsFormatNumber(oCurrPurchaseTax.cTaxValue)
+                  sDataCodeText = DataTypeFunctions.gsFormatNumber(oCurrPurchaseTax.cTaxValue, 2)
               End Select
 
             Case "TAXBASE" '=========================================================================================================================
 
               Select Case lOrderDataType
                 Case wfEnOderDataType.Sales
-                  sDataCodeText = DataTypeFunctions.gsFormatNumber(oCurrSalesTax.cTaxBase)
+                  sDataCodeText = DataTypeFunctions.gsFormatNumber(oCurrSalesTax.cTaxBase, 2)
                 Case wfEnOderDataType.Purchase
-                  sDataCodeText = DataTypeFunctions.gsFormatNumber(oCurrPurchaseTax.cTaxBase)
+                  sDataCodeText = DataTypeFunctions.gsFormatNumber(oCurrPurchaseTax.cTaxBase, 2)
               End Select
 
             Case "TAXKEY" '=========================================================================================================================
@@ -414,7 +414,7 @@ Partial Public Class DataFunctions
               If Tax.glGetTaxCalculation(moClientInfo, lTaxKey) = 2 Then
                 sDataCodeText = "0"
               Else
-                sDataCodeText = DataTypeFunctions.gsFormatNumber(cTaxRate)
+                sDataCodeText = DataTypeFunctions.gsFormatNumber(cTaxRate, 2)
               End If
 
             Case "TAXINFOTEXT" '========================================================================================================================
@@ -545,7 +545,7 @@ Partial Public Class DataFunctions
                     ' Purchase combinations print only when External_ShowComponentPositions is
                     ' set; otherwise the result is "".
                     If GeneralProperties.gbGetGeneralProperty(moClientInfo, "External_ShowComponentPositions", False) Then
-                      sCustomDataCodeText = AspPurchaseTools.PurchaseOrderInfo.gsGetCombinationsText(moClientInfo, oPurchaseOrder, oPurchaseOrder.Positions.oItem(lOrderPosCounter), -1)
+                      sCustomDataCodeText = AspPurchaseTools.PurchaseOrderInfo.gsGetCombinationsText(moClientInfo, oPurchaseOrder, oPurchaseOrder.Positions.get_oItem(lOrderPosCounter), -1)
                     End If
                 End Select
 
@@ -666,9 +666,9 @@ Partial Public Class DataFunctions
                   oVarOrderInfo.Prop("Order") = oSalesOrder
                   oVarOrderInfo.Prop("Pos") = oSalesOrder.Positions.oItem(lOrderPosCounter)
                 Case wfEnOderDataType.Purchase
-                  sCustomDataCodeText = AspPurchaseTools.PurchaseOrderInfo.gsGetVariantsText(moClientInfo, oPurchaseOrder, oPurchaseOrder.Positions.oItem(lOrderPosCounter), True)
+                  sCustomDataCodeText = AspPurchaseTools.PurchaseOrderInfo.gsGetVariantsText(moClientInfo, oPurchaseOrder, oPurchaseOrder.Positions.get_oItem(lOrderPosCounter), True)
                   oVarOrderInfo.Prop("Order") = oPurchaseOrder
-                  oVarOrderInfo.Prop("Pos") = oPurchaseOrder.Positions.oItem(lOrderPosCounter)
+                  oVarOrderInfo.Prop("Pos") = oPurchaseOrder.Positions.get_oItem(lOrderPosCounter)
               End Select
 
               If msMemberIDbeforePB = "" Then
@@ -716,7 +716,7 @@ Partial Public Class DataFunctions
               If lOrderDataType = wfEnOderDataType.Sales Then
                 sCustomDataCodeText = AspSalesTools.SalesOrderInfo.gsGetVariantsText(moClientInfo, oSalesOrder, oSalesOrder.Positions.oItem(lOrderPosCounter), True)
               Else
-                sCustomDataCodeText = AspPurchaseTools.PurchaseOrderInfo.gsGetVariantsText(moClientInfo, oPurchaseOrder, oPurchaseOrder.Positions.oItem(lOrderPosCounter), True)
+                sCustomDataCodeText = AspPurchaseTools.PurchaseOrderInfo.gsGetVariantsText(moClientInfo, oPurchaseOrder, oPurchaseOrder.Positions.get_oItem(lOrderPosCounter), True)
               End If
 
               If sCustomDataCodeText <> "" Then
@@ -763,11 +763,11 @@ Partial Public Class DataFunctions
                   If sTemp = "/" Then
                     ' For "/" the closing tags are parked as $$MFRPL$$ first; otherwise "</td>"
                     ' would become "</ td>". The marker is put back right after the replacement.
-                    sPostText = StringFunctions.Replace(sPostText, "</", "$$MFRPL$$", bIgnoreCase:=True)
+                    sPostText = StringFunctions.Replace(sPostText, "</", "$$MFRPL$$", bBinaryMode:=False)
                   End If
                   sPostText = StringFunctions.Replace(sPostText, sTemp, sTemp & " ")
                   If sTemp = "/" Then
-                    sPostText = StringFunctions.Replace(sPostText, "$$MFRPL$$", "</", bIgnoreCase:=True)
+                    sPostText = StringFunctions.Replace(sPostText, "$$MFRPL$$", "</", bBinaryMode:=False)
                   End If
                 End If
               Next
@@ -847,11 +847,11 @@ Partial Public Class DataFunctions
                 sTemp = GeneralProperties.gsGetGeneralProperty(moClientInfo, "PrintPosTextReplaceChar" & lIndex)
                 If sTemp <> "" Then
                   If sTemp = "/" Then
-                    sPostText = StringFunctions.Replace(sPostText, "</", "$$MFRPL$$", bIgnoreCase:=True)
+                    sPostText = StringFunctions.Replace(sPostText, "</", "$$MFRPL$$", bBinaryMode:=False)
                   End If
                   sPostText = StringFunctions.Replace(sPostText, sTemp, sTemp & " ")
                   If sTemp = "/" Then
-                    sPostText = StringFunctions.Replace(sPostText, "$$MFRPL$$", "</", bIgnoreCase:=True)
+                    sPostText = StringFunctions.Replace(sPostText, "$$MFRPL$$", "</", bBinaryMode:=False)
                   End If
                 End If
               Next
@@ -991,7 +991,7 @@ Partial Public Class DataFunctions
               sDataCodeText = sCustomDataCodeText
 
             Case "FOOTERTEXTOLD" '=========================================================================================================================
-              sFooterText = StringFunctions.Replace(oDynOrderMember.sProp("FooterText"), StringFunctions.Chr(10), "<br>", bIgnoreCase:=True)
+              sFooterText = StringFunctions.Replace(oDynOrderMember.sProp("FooterText"), StringFunctions.Chr(10), "<br>", bBinaryMode:=False)
               ' Runs of two spaces become "&nbsp " so they survive HTML whitespace collapsing,
               ' e.g. "a  b" becomes "a&nbsp b".
               If mbReplaceCHR32 Then
@@ -1010,12 +1010,12 @@ Partial Public Class DataFunctions
                 ' Otherwise, with mbFooterPB, the text is split first and the result is checked
                 ' for markers the same way. mnPageCounter advances once in either path.
                 If StringFunctions.InStr(1, sFooterText, "$FF$", True) > 0 Then
-                  sDataCodeText = StringFunctions.Replace(sFooterText, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bIgnoreCase:=True)
+                  sDataCodeText = StringFunctions.Replace(sFooterText, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bBinaryMode:=False)
                   mnPageCounter = mnPageCounter + 1
                 ElseIf mbFooterPB Then
                   sFooterTextPB = msCheckTextPB(sFooterText, "HeaderFooter", 17)
                   If StringFunctions.InStr(1, sFooterTextPB, "$FF$", True) > 0 Then
-                    sDataCodeText = StringFunctions.Replace(sFooterTextPB, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bIgnoreCase:=True)
+                    sDataCodeText = StringFunctions.Replace(sFooterTextPB, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bBinaryMode:=False)
                     mnPageCounter += 1
                   Else
                     sDataCodeText = sFooterText
@@ -1026,7 +1026,7 @@ Partial Public Class DataFunctions
               End If
 
             Case "HEADERTEXTOLD" '==========================================================================================================================
-              sHeaderText = StringFunctions.Replace(oDynOrderMember.sProp("HeaderText"), StringFunctions.Chr(10), "<br>", bIgnoreCase:=True)
+              sHeaderText = StringFunctions.Replace(oDynOrderMember.sProp("HeaderText"), StringFunctions.Chr(10), "<br>", bBinaryMode:=False)
               If mbReplaceCHR32 Then
                 sHeaderText = StringFunctions.Replace(sHeaderText, StringFunctions.Chr(32) & StringFunctions.Chr(32), "&nbsp" & StringFunctions.Chr(32))
               End If
@@ -1039,12 +1039,12 @@ Partial Public Class DataFunctions
 
               If sHeaderText <> "" Then
                 If StringFunctions.InStr(1, sHeaderText, "$FF$", True) > 0 Then
-                  sDataCodeText = StringFunctions.Replace(sHeaderText, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bIgnoreCase:=True)
+                  sDataCodeText = StringFunctions.Replace(sHeaderText, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bBinaryMode:=False)
                   mnPageCounter = mnPageCounter + 1
                 ElseIf mbHeaderPB Then
                   sHeaderTextPB = msCheckTextPB(sHeaderText, "HeaderFooter", 17)
                   If StringFunctions.InStr(1, sHeaderTextPB, "$FF$", True) > 0 Then
-                    sDataCodeText = StringFunctions.Replace(sHeaderTextPB, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bIgnoreCase:=True)
+                    sDataCodeText = StringFunctions.Replace(sHeaderTextPB, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bBinaryMode:=False)
                     mnPageCounter += 1
                   Else
                     sDataCodeText = sHeaderText
@@ -1063,7 +1063,7 @@ Partial Public Class DataFunctions
               sHeaderFooterText = ""
 
 
-              sHeaderText = StringFunctions.Replace(oDynOrderMember.sProp("HeaderText"), StringFunctions.Chr(10), "<br>", bIgnoreCase:=True)
+              sHeaderText = StringFunctions.Replace(oDynOrderMember.sProp("HeaderText"), StringFunctions.Chr(10), "<br>", bBinaryMode:=False)
               If StringFunctions.UCase(sDataCode) = "HEADERTEXTFORMAT" Then
                 sHeaderText = StringFunctions.Replace(sHeaderText, StringFunctions.Chr(32) & StringFunctions.Chr(32), "&nbsp" & StringFunctions.Chr(32))
               End If
@@ -1166,8 +1166,8 @@ Partial Public Class DataFunctions
 
               ' CR LF is converted before lone LF; the other order would leave a CR in front of
               ' every <br>. Example: "a" CR LF "b" becomes "a<br>b".
-              sFooterText = StringFunctions.Replace(oDynOrderMember.sProp("FooterText"), StringFunctions.vbCrLf, "<br>", bIgnoreCase:=True)
-              sFooterText = StringFunctions.Replace(sFooterText, StringFunctions.Chr(10), "<br>", bIgnoreCase:=True)
+              sFooterText = StringFunctions.Replace(oDynOrderMember.sProp("FooterText"), StringFunctions.vbCrLf, "<br>", bBinaryMode:=False)
+              sFooterText = StringFunctions.Replace(sFooterText, StringFunctions.Chr(10), "<br>", bBinaryMode:=False)
 
               If StringFunctions.UCase(sDataCode) = "FOOTERTEXTFORMAT" Then
                 sFooterText = StringFunctions.Replace(sFooterText, StringFunctions.Chr(32) & StringFunctions.Chr(32), "&nbsp" & StringFunctions.Chr(32))
@@ -1208,7 +1208,7 @@ Partial Public Class DataFunctions
                   sRowHeight = ToolFunctions.gsGetTagValue(sRowHeight, "RowHeight")
                   ' RowHeight may be stored with a decimal comma; it is turned into a point
                   ' before myVal reads it.
-                  sRowHeight = StringFunctions.Replace(sRowHeight, ",", ".", bIgnoreCase:=True)
+                  sRowHeight = StringFunctions.Replace(sRowHeight, ",", ".", bBinaryMode:=False)
                   nHeight += DataTypeFunctions.gcCCur(myVal(sRowHeight))
 
                   oRs.MoveNext()
@@ -1247,7 +1247,7 @@ Partial Public Class DataFunctions
               sDataCodeText = sFooterText
 
             Case "FOOTERTEXTFORMATOLD" '=========================================================================================================================
-              sFooterText = StringFunctions.Replace(oDynOrderMember.sProp("FooterText"), StringFunctions.Chr(10), "<br>", bIgnoreCase:=True)
+              sFooterText = StringFunctions.Replace(oDynOrderMember.sProp("FooterText"), StringFunctions.Chr(10), "<br>", bBinaryMode:=False)
               sFooterText = StringFunctions.Replace(sFooterText, StringFunctions.Chr(32) & StringFunctions.Chr(32), "&nbsp" & StringFunctions.Chr(32))
 
 
@@ -1259,12 +1259,12 @@ Partial Public Class DataFunctions
 
               If sFooterText <> "" Then
                 If StringFunctions.InStr(1, sFooterText, "$FF$", True) > 0 Then
-                  sDataCodeText = StringFunctions.Replace(sFooterText, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bIgnoreCase:=True)
+                  sDataCodeText = StringFunctions.Replace(sFooterText, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bBinaryMode:=False)
                   mnPageCounter = mnPageCounter + 1
                 ElseIf mbFooterPB Then
                   sFooterTextPB = msCheckTextPB(sFooterText, "HeaderFooter", 17)
                   If StringFunctions.InStr(1, sFooterTextPB, "$FF$", True) > 0 Then
-                    sDataCodeText = StringFunctions.Replace(sFooterTextPB, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bIgnoreCase:=True)
+                    sDataCodeText = StringFunctions.Replace(sFooterTextPB, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bBinaryMode:=False)
                     mnPageCounter += 1
                   Else
                     sDataCodeText = sFooterText
@@ -1275,7 +1275,7 @@ Partial Public Class DataFunctions
               End If
 
             Case "HEADERTEXTFORMATOLD" '==========================================================================================================================
-              sHeaderText = StringFunctions.Replace(oDynOrderMember.sProp("HeaderText"), StringFunctions.Chr(10), "<br>", bIgnoreCase:=True)
+              sHeaderText = StringFunctions.Replace(oDynOrderMember.sProp("HeaderText"), StringFunctions.Chr(10), "<br>", bBinaryMode:=False)
               sHeaderText = StringFunctions.Replace(sHeaderText, StringFunctions.Chr(32) & StringFunctions.Chr(32), "&nbsp" & StringFunctions.Chr(32))
 
               If mnMemberTypeID = 5 Then
@@ -1286,12 +1286,12 @@ Partial Public Class DataFunctions
 
               If sHeaderText <> "" Then
                 If StringFunctions.InStr(1, sHeaderText, "$FF$", True) > 0 Then
-                  sDataCodeText = StringFunctions.Replace(sHeaderText, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bIgnoreCase:=True)
+                  sDataCodeText = StringFunctions.Replace(sHeaderText, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bBinaryMode:=False)
                   mnPageCounter = mnPageCounter + 1
                 ElseIf mbHeaderPB Then
                   sHeaderTextPB = msCheckTextPB(sHeaderText, "HeaderFooter", 17)
                   If StringFunctions.InStr(1, sHeaderTextPB, "$FF$", True) > 0 Then
-                    sDataCodeText = StringFunctions.Replace(sHeaderTextPB, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bIgnoreCase:=True)
+                    sDataCodeText = StringFunctions.Replace(sHeaderTextPB, "$FF$", msGetPageBreakTop(DataTypeFunctions.glCInt(msCurrMemberID), msFormID, msPreview), bBinaryMode:=False)
                     mnPageCounter += 1
                   Else
                     sDataCodeText = sHeaderText
@@ -1303,8 +1303,8 @@ Partial Public Class DataFunctions
 
             Case "FOOTERTEXTNOPB" '=========================================================================================================================
 
-              sFooterText = StringFunctions.Replace(oDynOrderMember.sProp("FooterText"), StringFunctions.vbCrLf, "<br>", bIgnoreCase:=True)
-              sFooterText = StringFunctions.Replace(sFooterText, StringFunctions.Chr(10), "<br>", bIgnoreCase:=True)
+              sFooterText = StringFunctions.Replace(oDynOrderMember.sProp("FooterText"), StringFunctions.vbCrLf, "<br>", bBinaryMode:=False)
+              sFooterText = StringFunctions.Replace(sFooterText, StringFunctions.Chr(10), "<br>", bBinaryMode:=False)
 
               sFooterText = StringFunctions.Replace(sFooterText, StringFunctions.Chr(32) & StringFunctions.Chr(32), "&nbsp" & StringFunctions.Chr(32))
 
@@ -1345,7 +1345,7 @@ Partial Public Class DataFunctions
 
 
             Case "MEMOTEXTFORMAT" '========================================================================================================================
-              sDataCodeText = StringFunctions.Replace(oDynOrderMember.sProp("MemoText"), StringFunctions.Chr(10), "<br>", bIgnoreCase:=True)
+              sDataCodeText = StringFunctions.Replace(oDynOrderMember.sProp("MemoText"), StringFunctions.Chr(10), "<br>", bBinaryMode:=False)
               ' Every space becomes a non-breaking space, so the memo text does not wrap at
               ' spaces.
               sDataCodeText = StringFunctions.Replace(sDataCodeText, StringFunctions.Chr(32), "&nbsp")
@@ -1364,7 +1364,7 @@ Partial Public Class DataFunctions
             Case "CARRIER"
               ' cCarrierLast prints only while mbDisplayCarrier is set.
               If mbDisplayCarrier Then
-                sDataCodeText = DataTypeFunctions.gsFormatNumber(cCarrierLast)
+                sDataCodeText = DataTypeFunctions.gsFormatNumber(cCarrierLast, 2)
               Else
                 sDataCodeText = ""
               End If
@@ -1379,7 +1379,7 @@ Partial Public Class DataFunctions
 
             Case "CARRIERCOMPLETEFOOTER"
               If mbDisplayCarrier Then
-                sDataCodeText = Dictionary.gsTranslateUserLanguage(moClientInfo, "Übertrag", oDynOrderMember.sProp("Language")) & "&nbsp;" & sCurrencySign & " " & DataTypeFunctions.gsFormatNumber(cCarrierLast)
+                sDataCodeText = Dictionary.gsTranslateUserLanguage(moClientInfo, "Übertrag", oDynOrderMember.sProp("Language")) & "&nbsp;" & sCurrencySign & " " & DataTypeFunctions.gsFormatNumber(cCarrierLast, 2)
               Else
                 sDataCodeText = ""
               End If
@@ -1388,7 +1388,7 @@ Partial Public Class DataFunctions
               ' Depends on the page number, not on mbDisplayCarrier, so the first page never
               ' shows a carried amount.
               If mnPageCounter > 1 Then
-                sDataCodeText = Dictionary.gsTranslateUserLanguage(moClientInfo, "Übertrag", oDynOrderMember.sProp("Language")) & "&nbsp;" & sCurrencySign & " " & DataTypeFunctions.gsFormatNumber(cCarrierLast)
+                sDataCodeText = Dictionary.gsTranslateUserLanguage(moClientInfo, "Übertrag", oDynOrderMember.sProp("Language")) & "&nbsp;" & sCurrencySign & " " & DataTypeFunctions.gsFormatNumber(cCarrierLast, 2)
               Else
                 sDataCodeText = ""
               End If
@@ -1547,7 +1547,7 @@ Partial Public Class DataFunctions
 
               ' "§" is turned into "&sect;" before translation, so dictionary entries for these
               ' texts must use the entity form.
-              sPrintText = StringFunctions.Replace(sPrintText, "§", "&sect;", bIgnoreCase:=True)
+              sPrintText = StringFunctions.Replace(sPrintText, "§", "&sect;", bBinaryMode:=False)
               sPrintText = Dictionary.gsTranslateUserLanguage(moClientInfo, sPrintText, oDynOrderMember.sProp("Language"))
 
               Select Case lOrderDataType
@@ -1695,8 +1695,8 @@ Partial Public Class DataFunctions
               ' Stk", translated. A PriceUnit of 0, 1 or below adds no line.
               If cPriceUnit > 0 And cPriceUnit <> 1 Then
                 sMessage = Dictionary.gsTranslateUserLanguage(moClientInfo, "Der Einzelpreis bezieht sich auf $1 $2", oDynOrderMember.sProp("Language"))
-                sMessage = StringFunctions.Replace(sMessage, "$1", DataTypeFunctions.gsCStr(cPriceUnit), bIgnoreCase:=True)
-                sCustomDataCodeText = "<nobr>" & StringFunctions.Replace(sMessage, "$2", Dictionary.gsTranslateUserLanguage(moClientInfo, oCurrOrderPos.sProp("Unit"), oDynOrderMember.sProp("Language")), bIgnoreCase:=True) & "</nobr>"
+                sMessage = StringFunctions.Replace(sMessage, "$1", DataTypeFunctions.gsCStr(cPriceUnit), bBinaryMode:=False)
+                sCustomDataCodeText = "<nobr>" & StringFunctions.Replace(sMessage, "$2", Dictionary.gsTranslateUserLanguage(moClientInfo, oCurrOrderPos.sProp("Unit"), oDynOrderMember.sProp("Language")), bBinaryMode:=False) & "</nobr>"
               End If
 
               cPriceBasePrice = oCurrOrderPos.cProp("PriceBasePrice")
@@ -1715,9 +1715,9 @@ Partial Public Class DataFunctions
                   sPriceBaseUnit = DataMethods.gsGetDBValue(moClientInfo, "UnitDesc", "tdUnits", "UnitName=" & gs2Sql(sPriceBaseUnit))
                 End If
                 sMessage = Dictionary.gsTranslateUserLanguage(moClientInfo, "Der Einzelpreis je $3 entspricht $1 $2", oDynOrderMember.sProp("Language"))
-                sMessage = StringFunctions.Replace(sMessage, "$1", DataTypeFunctions.gsFormatNumber(cPriceBasePrice, lPriceDecimals), bIgnoreCase:=True)
-                sMessage = StringFunctions.Replace(sMessage, "$2", DataMethods.gsGetDBValue(moClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" & gs2Sql(oDynOrderMember.sProp("CurrUnit"))), bIgnoreCase:=True)
-                sCustomDataCodeText = sCustomDataCodeText & "<nobr>" & StringFunctions.Replace(sMessage, "$3", Dictionary.gsTranslateUserLanguage(moClientInfo, sPriceBaseUnit, oDynOrderMember.sProp("Language")), bIgnoreCase:=True) & "</nobr>"
+                sMessage = StringFunctions.Replace(sMessage, "$1", DataTypeFunctions.gsFormatNumber(cPriceBasePrice, lPriceDecimals), bBinaryMode:=False)
+                sMessage = StringFunctions.Replace(sMessage, "$2", DataMethods.gsGetDBValue(moClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" & gs2Sql(oDynOrderMember.sProp("CurrUnit"))), bBinaryMode:=False)
+                sCustomDataCodeText = sCustomDataCodeText & "<nobr>" & StringFunctions.Replace(sMessage, "$3", Dictionary.gsTranslateUserLanguage(moClientInfo, sPriceBaseUnit, oDynOrderMember.sProp("Language")), bBinaryMode:=False) & "</nobr>"
               End If
 
               'Show PurchaseUnitPrice
@@ -1741,10 +1741,10 @@ Partial Public Class DataFunctions
                     If .cProp("PriceUnit") <> 0 And .cProp("PriceUnit") <> 1 Then cPriceBasePrice = cPriceBasePrice / .cProp("PriceUnit")
                     sMessage = Dictionary.gsTranslateUserLanguage(moClientInfo, "Der Einzelpreis enspricht $1 pro $2", oDynOrderMember.sProp("Language"))
                     ' "0.00##" prints two to four decimals.
-                    sMessage = StringFunctions.Replace(sMessage, "$1", StringFunctions.Format(cPriceBasePrice, "0.00##"), bIgnoreCase:=True)
+                    sMessage = StringFunctions.Replace(sMessage, "$1", StringFunctions.Format(cPriceBasePrice, "0.00##"), bBinaryMode:=False)
                     sPurchaseUnit = Dictionary.gsTranslateUserLanguage(moClientInfo, sPurchaseUnit, oDynOrderMember.sProp("Language"))
                     If sCustomDataCodeText <> "" Then sCustomDataCodeText = sCustomDataCodeText & "<br>"
-                    sCustomDataCodeText = sCustomDataCodeText & "<nobr>" & StringFunctions.Replace(sMessage, "$2", sPurchaseUnit, bIgnoreCase:=True) & "</nobr>"
+                    sCustomDataCodeText = sCustomDataCodeText & "<nobr>" & StringFunctions.Replace(sMessage, "$2", sPurchaseUnit, bBinaryMode:=False) & "</nobr>"
                   End If
                 End With
               End If
@@ -1756,9 +1756,9 @@ Partial Public Class DataFunctions
                 ' Example: unit "Karton", UnitConversion "12" and base unit "Stk" give "1 Karton
                 ' enthält 12 Stk", translated. Nothing prints when both units match.
                 sPostText = Dictionary.gsTranslateUserLanguage(moClientInfo, "1 $1 enthält $2 $3", oDynOrderMember.sProp("Language"))
-                sPostText = StringFunctions.Replace(sPostText, "$1", Dictionary.gsTranslateUserLanguage(moClientInfo, oCurrOrderPos.sProp("Unit"), oDynOrderMember.sProp("Language")), bIgnoreCase:=True)
-                sPostText = StringFunctions.Replace(sPostText, "$2", oCurrOrderPos.sProp("UnitConversion"), bIgnoreCase:=True)
-                sPostText = StringFunctions.Replace(sPostText, "$3", Dictionary.gsTranslateUserLanguage(moClientInfo, oCurrOrderPos.sProp("BaseUnit"), oDynOrderMember.sProp("Language")), bIgnoreCase:=True)
+                sPostText = StringFunctions.Replace(sPostText, "$1", Dictionary.gsTranslateUserLanguage(moClientInfo, oCurrOrderPos.sProp("Unit"), oDynOrderMember.sProp("Language")), bBinaryMode:=False)
+                sPostText = StringFunctions.Replace(sPostText, "$2", oCurrOrderPos.sProp("UnitConversion"), bBinaryMode:=False)
+                sPostText = StringFunctions.Replace(sPostText, "$3", Dictionary.gsTranslateUserLanguage(moClientInfo, oCurrOrderPos.sProp("BaseUnit"), oDynOrderMember.sProp("Language")), bBinaryMode:=False)
                 sDataCodeText = sPostText
               End If
 
@@ -1800,7 +1800,7 @@ Partial Public Class DataFunctions
               If lOrderDataType = wfEnOderDataType.Sales Then
                 sCustomDataCodeText = AspSalesTools.SalesOrderInfo.gsGetQuantityFormulaText(moClientInfo, oSalesOrder, oSalesOrder.Positions.oItem(lOrderPosCounter))
               Else
-                sCustomDataCodeText = AspPurchaseTools.PurchaseOrderInfo.gsGetQuantityFormulaText(moClientInfo, oPurchaseOrder, oPurchaseOrder.Positions.oItem(lOrderPosCounter))
+                sCustomDataCodeText = AspPurchaseTools.PurchaseOrderInfo.gsGetQuantityFormulaText(moClientInfo, oPurchaseOrder, oPurchaseOrder.Positions.get_oItem(lOrderPosCounter))
               End If
 
               sDataCodeText = sCustomDataCodeText
@@ -1914,7 +1914,7 @@ Partial Public Class DataFunctions
                 While Not oRs.EOF
                   sRowHeight = DataMethods.gsGetDBValue(moClientInfo, "Params", "tdPrintFormsMemberContent", "MemberID=" & DataTypeFunctions.glCInt(msCurrMemberID) & " AND Row=" & oRs(0).lValue & " ORDER BY Col")
                   sRowHeight = ToolFunctions.gsGetTagValue(sRowHeight, "RowHeight")
-                  sRowHeight = StringFunctions.Replace(sRowHeight, ",", ".", bIgnoreCase:=True)
+                  sRowHeight = StringFunctions.Replace(sRowHeight, ",", ".", bBinaryMode:=False)
                   cRowHeight += DataTypeFunctions.gcCCur(myVal(sRowHeight))
                   oRs.MoveNext()
                 End While
@@ -2102,7 +2102,7 @@ Partial Public Class DataFunctions
 
             Case "REPORTSELECTION" '========================================================================================================================
               Try
-                sDataCodeText = MainReporting.gsGetPrintInfoHeader(moClientInfo, msReportParams)
+                sDataCodeText = CallByName(CreateObject("dorrador.BusinessTasks.Reporting", "dorrador.BusinessTasks.Reporting.MainReporting"), "gsGetPrintInfoHeader", CallType.Method, moClientInfo, msReportParams)
               Catch ex As Exception
 
               End Try
@@ -2307,7 +2307,7 @@ Partial Public Class DataFunctions
 
                     If DataTypeFunctions.gsCStr(vData) <> msRptGroupValue Then
                       sReportTempParam = StringFunctions.Replace(msReportParams, "</DlgParams>", "<RptGroupValue>" & XmlFunctions.gsXMLEncode(DataTypeFunctions.gsCStr(vData)) & "</RptGroupValue></DlgParams>")
-                      sGroupInfoText = moDataComponent.gsGetRptInfoString(moClientInfo, sReportTempParam, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptGroup)
+                      sGroupInfoText = moDataComponent.gsGetRptInfoString(moClientInfo, sReportTempParam, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
                       sDataCodeText = msReplaceReportingCodes(sDataCodeText & sGroupInfoText)
                       msRptGroupValue = DataTypeFunctions.gsCStr(vData)
                       msRptGroupName = sDataCode
@@ -2371,11 +2371,11 @@ Partial Public Class DataFunctions
         Else
           oDataCodeCol.Add(oPurchaseOrder, "SalesOrder")
           If (oPurchaseOrder.Positions.lCount > 0) Then
-            oDataCodeCol.Add(oPurchaseOrder.Positions.oItem(lOrderPosCounter), "SalesOrderPos")
+            oDataCodeCol.Add(oPurchaseOrder.Positions.get_oItem(lOrderPosCounter), "SalesOrderPos")
           End If
           oDataCodeCol.Add(oPurchaseOrder, "PurchaseOrder")
           If (oPurchaseOrder.Positions.lCount > 0) Then
-            oDataCodeCol.Add(oPurchaseOrder.Positions.oItem(lOrderPosCounter), "PurchaseOrderPos")
+            oDataCodeCol.Add(oPurchaseOrder.Positions.get_oItem(lOrderPosCounter), "PurchaseOrderPos")
           End If
           oDataCodeCol.Add(oCurrPurchaseTax, "CurrPurchaseTax")
         End If

@@ -152,7 +152,7 @@ Partial Public Class DataFunctions
             If Not IsDBNull(oField.Value) Then
 
                 Select Case oField.Type
-                    Case wfEnumDataTypes.wfAutoinc
+                    Case wfEnumDataTypes.wfDataTypeDateTime
                         bIsDate = True
                     Case wfEnumDataTypes.wfDate
                         bIsDateTime = True

@@ -29,7 +29,7 @@ Partial Public Class DataFunctions
         ' of the order's own customer.
         Dim lInvoiceTo As Integer = oDynOrderMember.lProp("InvoiceTo", 0)
         If lInvoiceTo <> 0 Then
-            sCustomerNumber = DataMethods.gsGetDBValue(moClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" & lInvoiceTo, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+            sCustomerNumber = DataMethods.gsGetDBValue(moClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" & lInvoiceTo, "", wfEnumDataSources.wfDataSourceData)
         Else
             sCustomerNumber = msAddNodeProp("CustomerNumber", oDynOrderMember, 0)
         End If

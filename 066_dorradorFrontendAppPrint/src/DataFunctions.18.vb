@@ -197,7 +197,7 @@ Partial Public Class DataFunctions
                                 ' "SalesOrderPos" in both cases.
                                 oEventObjects.Add(oPurchaseOrder, "SalesOrder", -1, -1)
                                 If oPurchaseOrder.Positions.lCount > 0 Then
-                                    oEventObjects.Add(oPurchaseOrder.Positions.oItem(lOrderPosCounter), "SalesOrderPos", -1, -1)
+                                    oEventObjects.Add(oPurchaseOrder.Positions.get_oItem(lOrderPosCounter), "SalesOrderPos", -1, -1)
                                 End If
                             End If
                         Else
@@ -320,7 +320,7 @@ Partial Public Class DataFunctions
                             Else
                                 oEventObjects.Add(oPurchaseOrder, "SalesOrder", -1, -1)
                                 If oPurchaseOrder.Positions.lCount > 0 Then
-                                    oEventObjects.Add(oPurchaseOrder.Positions.oItem(lOrderPosCounter), "SalesOrderPos", -1, -1)
+                                    oEventObjects.Add(oPurchaseOrder.Positions.get_oItem(lOrderPosCounter), "SalesOrderPos", -1, -1)
                                 End If
                             End If
                         Else

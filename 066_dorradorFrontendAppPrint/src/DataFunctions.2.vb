@@ -201,7 +201,7 @@ Partial Public Class DataFunctions
 
                     ' The currency sign is looked up by the order's CurrUnit and is empty when
                     ' no row matches.
-                    sCurrencySign = Data.DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" & oDynOrderMember.sProp("CurrUnit", "").gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+                    sCurrencySign = Data.DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" & oDynOrderMember.sProp("CurrUnit", "").gs2Sql(), "", wfEnumDataSources.wfDataSourceData)
 
 
                     ' Internal positions are only flagged PosDeleted, not removed. They stay
@@ -239,7 +239,7 @@ Partial Public Class DataFunctions
 
                     lOrderDataType = wfEnOderDataType.Purchase
 
-                    sCurrencySign = Data.DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" & oPurchaseOrder.oMember.sProp("CurrUnit", "").gs2Sql(), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+                    sCurrencySign = Data.DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" & oPurchaseOrder.oMember.sProp("CurrUnit", "").gs2Sql(), "", wfEnumDataSources.wfDataSourceData)
 
                     For Each oPurchaseOrderPos As BusinessTasks.Purchase.Orders.PurchaseOrderPos In oPurchaseOrder.Positions
 
@@ -303,7 +303,7 @@ Partial Public Class DataFunctions
 
                 Case Else
 
-                    glDataSourceMode = DataMethods.glGetDBValue(oClientInfo, "DataSourceType", "tdCustomReports", ("ReportID=" & DataTypeFunctions.gsCStr(lDataSourceID)), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
+                    glDataSourceMode = DataMethods.glGetDBValue(oClientInfo, "DataSourceType", "tdCustomReports", ("ReportID=" & DataTypeFunctions.gsCStr(lDataSourceID)), 0, wfEnumDataSources.wfDataSourceData)
 
                     glReportID = lDataSourceID
 
@@ -312,10 +312,10 @@ Partial Public Class DataFunctions
                         Case wfDesignModeEnum.Report
                             'Report from any OrderData and any databyPos
 
-                            sReportName = DataMethods.gsGetDBValue(oClientInfo, "ReportingPage", "tdCustomReports", ("ReportID=" & DataTypeFunctions.gsCStr(lDataSourceID)), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
-                            sBusPackage = DataMethods.gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", "ReportingName=" & sReportName.gs2Sql, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
-                            sClassName = DataMethods.gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName=" & sReportName.gs2Sql, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
-                            sRemoteServerName = DataMethods.gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", "ReportingName=" & sReportName.gs2Sql, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+                            sReportName = DataMethods.gsGetDBValue(oClientInfo, "ReportingPage", "tdCustomReports", ("ReportID=" & DataTypeFunctions.gsCStr(lDataSourceID)), "", wfEnumDataSources.wfDataSourceData)
+                            sBusPackage = DataMethods.gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", "ReportingName=" & sReportName.gs2Sql, "", wfEnumDataSources.wfDataSourceData)
+                            sClassName = DataMethods.gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName=" & sReportName.gs2Sql, "", wfEnumDataSources.wfDataSourceData)
+                            sRemoteServerName = DataMethods.gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", "ReportingName=" & sReportName.gs2Sql, "", wfEnumDataSources.wfDataSourceData)
 
                             ' With no package configured, the standard report class is used. A
                             ' configured remote full name takes the place of the built class
@@ -420,11 +420,11 @@ Partial Public Class DataFunctions
                         Case wfDesignModeEnum.DataView
                             'DataView as DataSource
 
-                            lDataViewID = DataMethods.glGetDBValue(oClientInfo, "UserDataViewID", "tdCustomReports", ("ReportID=" & DataTypeFunctions.gsCStr(lDataSourceID)), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
-                            lReportFormID = DataMethods.glGetDBValue(oClientInfo, "FormID", "tdCustomReports", ("ReportID=" & DataTypeFunctions.gsCStr(lDataSourceID)), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
+                            lDataViewID = DataMethods.glGetDBValue(oClientInfo, "UserDataViewID", "tdCustomReports", ("ReportID=" & DataTypeFunctions.gsCStr(lDataSourceID)), 0, wfEnumDataSources.wfDataSourceData)
+                            lReportFormID = DataMethods.glGetDBValue(oClientInfo, "FormID", "tdCustomReports", ("ReportID=" & DataTypeFunctions.gsCStr(lDataSourceID)), 0, wfEnumDataSources.wfDataSourceData)
                             ' Picks the form's body member, member type 99, which the data
                             ' view query needs.
-                            lMemberID = DataMethods.glGetDBValue(oClientInfo, "tdPrintFormMembers.MemberID", "tdPrintFormMembers,tdPrintFormsSettings", " tdPrintFormMembers.MemberID=tdPrintFormsSettings.MemberID  And FormID=" & DataTypeFunctions.gsCStr(lReportFormID) & " And MemberTypeID=99 ", 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
+                            lMemberID = DataMethods.glGetDBValue(oClientInfo, "tdPrintFormMembers.MemberID", "tdPrintFormMembers,tdPrintFormsSettings", " tdPrintFormMembers.MemberID=tdPrintFormsSettings.MemberID  And FormID=" & DataTypeFunctions.gsCStr(lReportFormID) & " And MemberTypeID=99 ", 0, wfEnumDataSources.wfDataSourceData)
 
                             If Not bPreview Then
                                 moBodyRs = ToolFunctions.grsGetDataViewData(oClientInfo, lDataViewID, lMemberID)
@@ -485,19 +485,19 @@ Partial Public Class DataFunctions
                 ' A footer for the order's division wins over the one stored for DivisionNr 0,
                 ' which serves all divisions. Both lookups filter by form and the order's
                 ' language.
-                sFooterTextPre = Data.DataMethods.gsGetDBValue(oClientInfo, "AddFooterTextPre", "tdPrintFormDocuments", sSqlFilter.gsClauseAnd("DivisionNr=" & oDynOrderMember.lProp("DivisionNr", 0)), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+                sFooterTextPre = Data.DataMethods.gsGetDBValue(oClientInfo, "AddFooterTextPre", "tdPrintFormDocuments", sSqlFilter.gsClauseAnd("DivisionNr=" & oDynOrderMember.lProp("DivisionNr", 0)), "", wfEnumDataSources.wfDataSourceData)
 
                 If sFooterTextPre.bIsNullOrEmpty Then
                     ' Check Footer for all divisions
-                    sFooterTextPre = Data.DataMethods.gsGetDBValue(oClientInfo, "AddFooterTextPre", "tdPrintFormDocuments", sSqlFilter.gsClauseAnd("DivisionNr=0"), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+                    sFooterTextPre = Data.DataMethods.gsGetDBValue(oClientInfo, "AddFooterTextPre", "tdPrintFormDocuments", sSqlFilter.gsClauseAnd("DivisionNr=0"), "", wfEnumDataSources.wfDataSourceData)
                 End If
 
                 ' Footer: Nachgestellt
-                sFooterText = Data.DataMethods.gsGetDBValue(oClientInfo, "AddFooterText", "tdPrintFormDocuments", sSqlFilter.gsClauseAnd("DivisionNr=" & oDynOrderMember.lProp("DivisionNr", 0)), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+                sFooterText = Data.DataMethods.gsGetDBValue(oClientInfo, "AddFooterText", "tdPrintFormDocuments", sSqlFilter.gsClauseAnd("DivisionNr=" & oDynOrderMember.lProp("DivisionNr", 0)), "", wfEnumDataSources.wfDataSourceData)
 
                 If sFooterText.bIsNullOrEmpty Then
                     ' Check Footer for all divisions
-                    sFooterText = Data.DataMethods.gsGetDBValue(oClientInfo, "AddFooterText", "tdPrintFormDocuments", sSqlFilter.gsClauseAnd("DivisionNr=0"), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+                    sFooterText = Data.DataMethods.gsGetDBValue(oClientInfo, "AddFooterText", "tdPrintFormDocuments", sSqlFilter.gsClauseAnd("DivisionNr=0"), "", wfEnumDataSources.wfDataSourceData)
                 End If
 
                 ' Zu Text vorstellen

@@ -18,17 +18,6 @@ Imports dorrador.Sys.FileSystem
 
 Partial Public Class DataFunctions
 
-	Public sOrderXML As String
-	Public oSalesOrder As dorrador.BusinessTasks.Sales.Orders.SalesOrder
-	Private lOrderPosCounter As Integer
-	Private lOrderDataType As wfEnOderDataType
-	Public oPurchaseOrder As dorrador.BusinessTasks.Purchase.Orders.PurchaseOrder
-	Private oDynOrderMember As dorrador.Sys.Tools.DynamicObject
-	Public glDataSourceMode As wfDesignModeEnum
-	Private moClientInfo As dorrador.Sys.Data.ClientInfo
-	Private mbSendDataCodeEvents As Boolean
-	Private mbDebug As Boolean
-	Private mbCustomDebug As Boolean
 
 #Region "GetAddressBlock"
 	''' <summary>
@@ -284,7 +273,7 @@ Partial Public Class DataFunctions
 				Else
 					colArgs.Add(oPurchaseOrder, "PurchaseOrder")
 					If oPurchaseOrder.Positions.lCount > 0 Then
-						colArgs.Add(oPurchaseOrder.Positions.oItem(lOrderPosCounter), "PurchaseOrderPos")
+						colArgs.Add(oPurchaseOrder.Positions.get_oItem(lOrderPosCounter), "PurchaseOrderPos")
 					End If
 				End If
 

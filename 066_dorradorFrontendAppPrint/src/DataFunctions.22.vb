@@ -234,7 +234,8 @@ Partial Public Class DataFunctions
         gsGetActionAlign = sAlignText
     End Function
 
-    Private Function msAddNodeProp(ByRef sNode As String, ByRef oObj As DynamicObject, ByRef nType As Integer) As String
+    Private Function msAddNodeProp(ByRef DataCode As String, ByRef oDictionary As DynamicObject, Optional ByRef lFormat As Integer = 0) As String
+        Dim sNode As String = DataCode, oObj As DynamicObject = oDictionary, nType As Integer = lFormat
         Dim sValue As String = ""
         'nType: (0=STRING,1=int,2=currency/number,3=date,4=currency/0,5=boolean)
         If Not oObj.bPropExists(sNode) Then

@@ -84,6 +84,8 @@ Partial Public Class DataFunctions
 		Report = 1
 		DataView = 2
 		Reminder = 3
+		Objects = Order
+		wfDesignMode = Report
 	End Enum
 
 	Private Enum wfEnOderDataType

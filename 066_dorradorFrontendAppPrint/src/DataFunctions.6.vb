@@ -174,7 +174,7 @@ Partial Public Class DataFunctions
     Try
       ' The IE11 spreadsheet layout is used in PDF mode without the Chrome engine, or whenever
       ' DebugPDF11 is set. It is stored in the session cache so other print code can read it.
-      If oClientInfo.oSessionCache.glGetValue("AspPrint", "Mode", "Pdf") = -1 AndAlso GeneralProperties.glGetGeneralProperty(oClientInfo, "PDFEngineChrome", Nothing) = 0 Then
+      If oClientInfo.oSessionCache.glGetValue("AspPrint", "Mode", "Pdf", 0) = -1 AndAlso GeneralProperties.glGetGeneralProperty(oClientInfo, "PDFEngineChrome", Nothing) = 0 Then
         sSpreadSheetModeIE11 = True
       End If
       If GeneralProperties.gbGetGeneralProperty(oClientInfo, "DebugPDF11", False) Then
@@ -205,7 +205,7 @@ Partial Public Class DataFunctions
       ' and finally form 1.
       If sFormID = "" Or sFormID = "0" Then
         Dim sFormToPrint As String
-        sFormToPrint = gsGetFormsToPrint(oClientInfo, sOrderID, sCurrType)
+        sFormToPrint = BusinessTasks.PrintServices.ToolFunctions.gsGetFormsToPrint(oClientInfo, sOrderID, sCurrType)
         If sFormToPrint <> "" And IsNumeric(sFormToPrint) Then
           sFormID = sFormToPrint
         End If
@@ -374,7 +374,7 @@ Partial Public Class DataFunctions
           'diese Row dient nur als Mindesthöhe für die Footerrow!!!
           If Not oMain.gbHideTr100 Then
             Dim sTr100Height As String = "100%"
-            If oClientInfo.oSessionCache.glGetValue("AspPrint", "Mode", "IEPDF11MaxRow") = -1 Then
+            If oClientInfo.oSessionCache.glGetValue("AspPrint", "Mode", "IEPDF11MaxRow", 0) = -1 Then
               sTr100Height = "1px"
             ElseIf sSpreadSheetModeIE11 Then
               sTr100Height = "*"
@@ -451,7 +451,7 @@ Partial Public Class DataFunctions
       oFSReturn.bAppend("</body>")
 
       ' The browser control is written only outside PDF mode.
-      If Not oClientInfo.oSessionCache.glGetValue("AspPrint", "Mode", "Pdf") = -1 Then
+      If Not oClientInfo.oSessionCache.glGetValue("AspPrint", "Mode", "Pdf", 0) = -1 Then
         oFSReturn.bAppend("<object ID='WebBrowser1' NAME='WebBrowser1' WIDTH=0 HEIGHT=0 CLASSID='CLSID:8856F961-340A-11D0-A96B-00C04FD705A2'>")
         oFSReturn.bAppend("</object>")
       End If

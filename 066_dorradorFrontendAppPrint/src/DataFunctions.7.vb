@@ -56,16 +56,16 @@ Partial Public Class DataFunctions
             lFormID = oPrint.lFormID
 
             sRecordID = DataTypeFunctions.gsCStr(oPrint.lID)
-            sWebPrintInvokeURLX = DataMethods.gsGetDBValue(oClientInfo, "PageDisplayParams", "tdPrintForms", "FormID=" & lFormID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+            sWebPrintInvokeURLX = DataMethods.gsGetDBValue(oClientInfo, "PageDisplayParams", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.wfDataSourceData)
             sPageSize = "cm"
 
             ' PageSize is read as ";"-separated fields: field 1 is the width and field 2 the
             ' height. Fewer than three fields throws. A comma becomes a dot for CSS, so "21,0"
             ' gives "21.0cm".
-            sPageWidthValue = StringFunctions.Split(DataMethods.gsGetDBValue(oClientInfo, "PageSize", "tdPrintForms", "FormID=" & lFormID, "", PublicEnums.wfEnumDataSources.wfDataSourceData), ";")(1)
+            sPageWidthValue = StringFunctions.Split(DataMethods.gsGetDBValue(oClientInfo, "PageSize", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.wfDataSourceData), ";")(1)
             sPageWidth = StringFunctions.Replace(sPageWidthValue, ",", ".", True) & sPageSize
-            sPageHeight = StringFunctions.Replace(StringFunctions.Split(DataMethods.gsGetDBValue(oClientInfo, "PageSize", "tdPrintForms", "FormID=" & lFormID, "", PublicEnums.wfEnumDataSources.wfDataSourceData), ";")(2), ",", ".", True) & sPageSize
-            Dim sPageMargins As String = DataMethods.gsGetDBValueCache(oClientInfo, "Margins", "tdPrintForms", "FormID=" & lFormID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+            sPageHeight = StringFunctions.Replace(StringFunctions.Split(DataMethods.gsGetDBValue(oClientInfo, "PageSize", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.wfDataSourceData), ";")(2), ",", ".", True) & sPageSize
+            Dim sPageMargins As String = DataMethods.gsGetDBValueCache(oClientInfo, "Margins", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.wfDataSourceData)
             ' Margins holds left;right;top;bottom, and field 4 is a unit that is appended to each
             ' of them. For example "1,5;1;2;2;cm" gives a left margin of "1.5cm".
             Dim sNumberFomat As String = StringFunctions.Split(sPageMargins, ";")(4)
@@ -91,7 +91,7 @@ Partial Public Class DataFunctions
             sSQL = "SELECT * FROM  tdPrintFormsSettings  WHERE FormID=" & lFormID & " ORDER BY Sequence"
             rs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL)
 
-            Dim sParams As String = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+            Dim sParams As String = DataMethods.gsGetDBValueCache(oClientInfo, "Params", "tdPrintForms", "FormID=" & lFormID, "", wfEnumDataSources.wfDataSourceData)
             Dim bDoPrint As Boolean = False
             Dim sDocPrint As String
             Dim sDocEmbedLink As String
@@ -148,7 +148,7 @@ Partial Public Class DataFunctions
                 Do While Not rs.EOF()
                     i = i + 1
                     Dim lMemberTypeID As Integer = 0
-                    lMemberTypeID = DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & DataTypeFunctions.gsCStr(rs.Item("MemberID").lValue), "", PublicEnums.wfEnumDataSources.wfDataSourceData))
+                    lMemberTypeID = DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & DataTypeFunctions.gsCStr(rs.Item("MemberID").lValue), "", wfEnumDataSources.wfDataSourceData))
                     ' Only the last section, and only when its member type is 5, is wrapped in
                     ' footer markers.
                     If lMemberTypeID = 5 And i = rs.RecordCount Then

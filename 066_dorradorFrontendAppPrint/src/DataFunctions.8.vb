@@ -66,7 +66,7 @@ Partial Public Class DataFunctions
             If glDataSourceMode <> wfDesignModeEnum.Objects Then Return gsGetSectionHTMLRs(oClientInfo, nMemberID, sFormID, sPreview)
             If Not mbInitState Then mbInitGlobals(oClientInfo, nMemberID, sFormID, sPreview)
 
-            lMemberTypeID = glCInt(gsGetDBValueCache(oClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & gsCStr(nMemberID), "", PublicEnums.wfEnumDataSources.wfDataSourceSystem))
+            lMemberTypeID = glCInt(gsGetDBValueCache(oClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & gsCStr(nMemberID), "", wfEnumDataSources.wfDataSourceSystem))
             mnMemberTypeID = lMemberTypeID
             msCurrMemberID = gsCStr(nMemberID)
             lPosNo = 0
@@ -144,10 +144,10 @@ Partial Public Class DataFunctions
                         If lOrderDataType = wfEnOderDataType.Sales Then
                             oCurrOrderPos = oSalesOrder.Positions.oItem(lOrderPosCounter).oMember
                         Else
-                            oCurrOrderPos = oPurchaseOrder.Positions.oItem(lOrderPosCounter).oMember
+                            oCurrOrderPos = oPurchaseOrder.Positions.get_oItem(lOrderPosCounter).oMember
                             ' IsResourceList is filled for each purchase position from the
                             ' supplier/product pairing. It defaults to 0 when no match is found.
-                            oCurrOrderPos.Prop("IsResourceList") = glGetDBValue(oClientInfo, "ExternalProduction", "tdProductSuppliers", "ProductID=" & oCurrOrderPos.lProp("ProductID", 0) & " AND SupplierID=" & oPurchaseOrder.oMember.lProp("SupplierID", 0), 0, PublicEnums.wfEnumDataSources.wfDataSourceSystem)
+                            oCurrOrderPos.Prop("IsResourceList") = glGetDBValue(oClientInfo, "ExternalProduction", "tdProductSuppliers", "ProductID=" & oCurrOrderPos.lProp("ProductID", 0) & " AND SupplierID=" & oPurchaseOrder.oMember.lProp("SupplierID", 0), 0, wfEnumDataSources.wfDataSourceSystem)
                         End If
 
                         If oCurrOrderPos.lProp("PosDeleted", 0) = 0 Then
@@ -209,10 +209,10 @@ Partial Public Class DataFunctions
 
                                     If mbDebug Then
                                         ts = DateTime.Now.Subtract(dtDebugStartTime)
-                                        sRow = sRow & "<TR height=0><TD height=0 style='font-size:6pt' colspan=10><b> PageHeight:" & gsFormatNumber(mnCurrPageSize, 2) & _
+                                        sRow = sRow & "<TR height=0><TD height=0 style='font-size:6pt' colspan=10><b> PageHeight:" & DataTypeFunctions.gsFormatNumber(mnCurrPageSize, 2) & _
                                             " / MaxFeld-Offset:" & dMaxOffset & _
                                             " / NewPageHeight:" & dNewPageHeight & _
-                                            " / MaxColWidth:" & gsFormatNumber(mnMaxTextLenColWidth, 2) & _
+                                            " / MaxColWidth:" & DataTypeFunctions.gsFormatNumber(mnMaxTextLenColWidth, 2) & _
                                             " / MinRowHeight:" & mdMinRowHeight & _
                                             " / CharWidth:" & gsCStr(nCharWith) & _
                                             " / Carrier, CurrOrderSum:" & gsFormatNumber(cCarrierLast, 2) & "," & gsFormatNumber(gcCCur(cOrderPosPageSum), 2) & _
@@ -240,11 +240,11 @@ Partial Public Class DataFunctions
                                                 bShowInsertPB = bShowInsertPB Or oSalesOrder.Positions.oItem(lNextPos).oMember.lProp("PosDeleted", 0) = -1
                                             Else
                                                 Do Until lNextPos = lLastIndex
-                                                    If Not (oPurchaseOrder.Positions.oItem(lNextPos).oMember.lProp("PosDeleted", 0) = -1) Then Exit Do
+                                                    If Not (oPurchaseOrder.Positions.get_oItem(lNextPos).oMember.lProp("PosDeleted", 0) = -1) Then Exit Do
                                                     lNextPos = lNextPos + 1
                                                 Loop
-                                                bShowInsertPB = Not (oPurchaseOrder.Positions.oItem(lNextPos).oMember.lProp("PosType", 0) = 6)
-                                                bShowInsertPB = bShowInsertPB Or oPurchaseOrder.Positions.oItem(lNextPos).oMember.lProp("PosDeleted", 0) = -1
+                                                bShowInsertPB = Not (oPurchaseOrder.Positions.get_oItem(lNextPos).oMember.lProp("PosType", 0) = 6)
+                                                bShowInsertPB = bShowInsertPB Or oPurchaseOrder.Positions.get_oItem(lNextPos).oMember.lProp("PosDeleted", 0) = -1
                                             End If
                                         Else
                                             ' After the last position there is nothing to remove,
@@ -400,7 +400,7 @@ Partial Public Class DataFunctions
                         Case wfEnOderDataType.Purchase
                             If bDontShowTaxes Then
                                 For lTax = 0 To oPurchaseOrder.Taxes.lCount() - 1
-                                    If oPurchaseOrder.Taxes.oItem(lTax).cTaxValue <> 0 Then
+                                    If oPurchaseOrder.Taxes.Item(lTax).cTaxValue <> 0 Then
                                         bDontShowTaxes = False
                                         Exit For
                                     End If
@@ -408,7 +408,7 @@ Partial Public Class DataFunctions
                             End If
                             If Not bDontShowTaxes Then
                                 For lTax = 0 To oPurchaseOrder.Taxes.lCount() - 1
-                                    oCurrPurchaseTax = oPurchaseOrder.Taxes.oItem(lTax)
+                                    oCurrPurchaseTax = oPurchaseOrder.Taxes.Item(lTax)
                                     If oPurchaseOrder.oMember.lProp("PriceType", 0) <> 0 Then
                                         oCurrPurchaseTax.cTaxBase = oCurrPurchaseTax.cTaxBase - oCurrPurchaseTax.cTaxValue
                                     End If
@@ -442,9 +442,9 @@ Partial Public Class DataFunctions
                         End If
 
                         If mbDebug Then
-                            sRow = sRow & "<TR height=0><TD height=0 style='font-size:6pt' colspan=8><b> Höhe bisher:" & gsFormatNumber(mnCurrPageSize, 2) & _
-                                " + MaxFeld-Offset:" & gsFormatNumber(mdCalculatedMaxOffsetHeight, 2) & _
-                                " / Breite-MaxSpalte:" & gsFormatNumber(mnMaxTextLenColWidth, 2) & _
+                            sRow = sRow & "<TR height=0><TD height=0 style='font-size:6pt' colspan=8><b> Höhe bisher:" & DataTypeFunctions.gsFormatNumber(mnCurrPageSize, 2) & _
+                                " + MaxFeld-Offset:" & DataTypeFunctions.gsFormatNumber(mdCalculatedMaxOffsetHeight, 2) & _
+                                " / Breite-MaxSpalte:" & DataTypeFunctions.gsFormatNumber(mnMaxTextLenColWidth, 2) & _
                                 " / Char-width:" & gsCStr(nCharWith) & "</b></TD><TR>"
                         End If
 
@@ -551,16 +551,16 @@ Partial Public Class DataFunctions
         ElseIf lOrderDataType = wfEnOderDataType.Purchase Then
 
             For lCount = 0 To lIndex
-                If oPurchaseOrder.Positions.oItem(lCount).oMember.lProp("PosDeleted", 0) = 0 Then
-                    lPosType = oPurchaseOrder.Positions.oItem(lCount).oMember.lProp("PosType", 0)
+                If oPurchaseOrder.Positions.get_oItem(lCount).oMember.lProp("PosDeleted", 0) = 0 Then
+                    lPosType = oPurchaseOrder.Positions.get_oItem(lCount).oMember.lProp("PosType", 0)
                     If lPosType = 1 Or lPosType = 2 Then
-                        mcGetCarrier = mcGetCarrier + oPurchaseOrder.Positions.oItem(lCount).oMember.cProp("PriceS", 0)
+                        mcGetCarrier = mcGetCarrier + oPurchaseOrder.Positions.get_oItem(lCount).oMember.cProp("PriceS", 0)
                         If bWithDiscount Then
-                            mcGetCarrier = mcGetCarrier + oPurchaseOrder.Positions.oItem(lCount).oMember.cProp("DiscountS", 0)
+                            mcGetCarrier = mcGetCarrier + oPurchaseOrder.Positions.get_oItem(lCount).oMember.cProp("DiscountS", 0)
                         End If
                     End If
                     If lPosType = 5 Then
-                        mcGetCarrier = mcGetCarrier + oPurchaseOrder.Positions.oItem(lCount).oMember.cProp("DiscountS", 0)
+                        mcGetCarrier = mcGetCarrier + oPurchaseOrder.Positions.get_oItem(lCount).oMember.cProp("DiscountS", 0)
                     End If
                 End If
             Next

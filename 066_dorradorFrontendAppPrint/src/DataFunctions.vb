@@ -29,7 +29,7 @@ Partial Public Class DataFunctions
 
     Public sOrderXML As String
     Public oSalesOrder As SalesOrder
-    Private oSalesInfo As SalesOrderInfo
+    Private oSalesInfo As AspSalesTools.SalesOrderInfo
     Private oSalesOrderTools As SalesOrderTools
     Private oCurrSalesTax As SalesOrderTax
     Private lCurrTax As Integer

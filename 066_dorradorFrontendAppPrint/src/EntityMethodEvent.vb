@@ -42,8 +42,8 @@ Public Class EntityMethodEvent
 			oRS.MoveNext()
 		Loop
 		oRS.Close()
-		oDyn.set_Prop("Data", sData)
-		oDyn.set_Prop("Desc", sDesc)
+		oDyn.Prop("Data") = sData
+		oDyn.Prop("Desc") = sDesc
 	End Sub
 
 	Public Sub OnBefore(ByVal oClientInfo As dorrador.Sys.Data.ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef bCancel As Boolean, ByRef sMsg As String) Implements dorrador.Sys.Main.ISysEvents2.OnBefore

@@ -22,7 +22,7 @@ Public Class MenuTree
 		Try
 			' This edition gets no custom report menu at all.
 			If dorrador.Sys.Permissions.EditionTools.bKaufmann(oClientInfo) = True Then Exit Sub
-			Dim oDyn As Tools.DynamicObject = CType(oParam, Tools.DynamicObject)
+			Dim oDyn As dorrador.Sys.Tools.DynamicObject = CType(oParam, dorrador.Sys.Tools.DynamicObject)
 			Dim oRS As Recordset
 			Dim sSql As String
 			' Per-report view permissions are checked against the id of the CustomReports entity.
@@ -30,7 +30,7 @@ Public Class MenuTree
 			Dim sParentNodeID As String = oDyn.sProp("ParentNodeID")
 			Dim sParentNodeData As String = oDyn.sProp("ParentNodeData")
 			Dim sUserData As String = oDyn.sProp("UserData")
-			Dim aryNodes As Tools.Collection = CType(oDyn.vntProp("Nodes"), Tools.Collection)
+			Dim aryNodes As dorrador.Sys.Tools.Collection = CType(oDyn.vntProp("Nodes"), dorrador.Sys.Tools.Collection)
 			Dim sData As String
 			If sParentNodeID = "" Then
 				Dim oNode As FrontendSystem.AspTools.AspTreeViewNode
@@ -38,7 +38,7 @@ Public Class MenuTree
 				oRS = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql)
 				Do While Not oRS.EOF
 					'kein Massendruck und der Benutzer hat keine Rechte auf diese Daten
-					If Not dorrador.Sys.Permissions.ItemApprovals.gbCheckItemPermission(oClientInfo, lEntNo, oRS.Item("ReportID").lValue, dorrador.Sys.Permissions.Permissions.wfEnumPermissions.wfPermView) Then
+					If Not dorrador.Sys.Permissions.ItemApprovals.gbCheckItemPermission(oClientInfo, lEntNo, oRS.Item("ReportID").lValue, dorrador.Sys.Permissions.Permissions.wfEnumPermissions.wfPermissionReadOnly) Then
 						' Reports the user may not view are dropped here so the count and node
 						' list below leave them out.
 						oRS.Delete()
@@ -48,7 +48,7 @@ Public Class MenuTree
 				Loop
 				' The root node appears when at least one permitted custom report remains or any
 				' smart report is flagged ShowInMenu.
-				If oRS.RecordCount > 0 OrElse DataMethods.gbDBExists(oClientInfo, "*", "tdSmartReports", "ShowInMenu=-1", PublicEnums.wfEnumDataSources.wfDataSourceData) Then
+				If oRS.RecordCount > 0 OrElse DataMethods.gbDBExists(oClientInfo, "*", "tdSmartReports", "ShowInMenu=-1", wfEnumDataSources.wfDataSourceData) Then
 					oNode = New FrontendSystem.AspTools.AspTreeViewNode("MIS_CustomReports", Dictionary.gsTranslate(oClientInfo, "Eigene Berichte"), True, False)
 					aryNodes.Add(oNode)
 				End If
@@ -99,12 +99,12 @@ Public Class MenuTree
 			' index 2, so "MIS_CustomReportGroup_7" gives 7.
 			If Left(sParentNodeID, 22) = "MIS_CustomReportGroup_" Then
 				sSql = "SELECT * FROM tdCustomReports WHERE CreateMenu=-1 " & _
-						" AND CustomReportGroup=" & Tools.DataTypeFunctions.glCInt(Tools.StringFunctions.Split(sParentNodeID, "_")(2)) & _
+						" AND CustomReportGroup=" & dorrador.Sys.Tools.DataTypeFunctions.glCInt(dorrador.Sys.Tools.StringFunctions.Split(sParentNodeID, "_")(2)) & _
 						" ORDER BY ReportDesc "
 				oRS = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql)
 				Do While Not oRS.EOF
 					'kein Massendruck und der Benutzer hat keine Rechte auf diese Daten
-					If Not dorrador.Sys.Permissions.ItemApprovals.gbCheckItemPermission(oClientInfo, lEntNo, oRS.Item("ReportID").lValue, dorrador.Sys.Permissions.Permissions.wfEnumPermissions.wfPermView) Then
+					If Not dorrador.Sys.Permissions.ItemApprovals.gbCheckItemPermission(oClientInfo, lEntNo, oRS.Item("ReportID").lValue, dorrador.Sys.Permissions.Permissions.wfEnumPermissions.wfPermissionReadOnly) Then
 						oRS.Delete()
 					Else
 						oRS.MoveNext()
@@ -114,7 +114,7 @@ Public Class MenuTree
 				' row.
 				If oRS.RecordCount > 0 Then oRS.MoveFirst()
 				Do While Not oRS.EOF
-					Dim oNode As FrontendSystem.AspTools.AspTreeViewNode = New FrontendSystem.AspTools.AspTreeViewNode("MIS_CustomReport_" & oRS.Item("ReportID").sValue, oRS.Item("ReportDesc").sValue)
+					Dim oNode As FrontendSystem.AspTools.AspTreeViewNode = New FrontendSystem.AspTools.AspTreeViewNode("MIS_CustomReport_" & oRS.Item("ReportID").sValue, oRS.Item("ReportDesc").sValue, False)
 					sData = "System/CustomReporting/reportprintchoice.aspx?ReportID=" & oRS.Item("ReportID").sValue
 					oNode.sData = sData & "$;$CustomReportPrintChoice_" & oRS.Item("ReportID").sValue & "$;$0"
 					oNode.sImage = oClientInfo.sWebPageRoot & "/images/tasks/task_main_1.gif"
@@ -122,11 +122,11 @@ Public Class MenuTree
 					oRS.MoveNext()
 				Loop
 				sSql = "SELECT * FROM tdSmartReports WHERE ShowInMenu=-1 " & _
-						" AND ReportGroup=" & Tools.DataTypeFunctions.glCInt(Tools.StringFunctions.Split(sParentNodeID, "_")(2)) & _
+						" AND ReportGroup=" & dorrador.Sys.Tools.DataTypeFunctions.glCInt(dorrador.Sys.Tools.StringFunctions.Split(sParentNodeID, "_")(2)) & _
 						" ORDER BY ReportDesc "
 				oRS = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql)
 				Do While Not oRS.EOF
-					Dim oNode As FrontendSystem.AspTools.AspTreeViewNode = New FrontendSystem.AspTools.AspTreeViewNode("MIS_CustomReport_SR_" & oRS.Item("ReportID").sValue, oRS.Item("ReportDesc").sValue)
+					Dim oNode As FrontendSystem.AspTools.AspTreeViewNode = New FrontendSystem.AspTools.AspTreeViewNode("MIS_CustomReport_SR_" & oRS.Item("ReportID").sValue, oRS.Item("ReportDesc").sValue, False)
 					oNode.sData = "system/reports/Main/ReportPrint.aspx?SmartReportID=" & oRS.Item("ReportID").lValue & "$;$SmartReportPrint_" & oRS.Item("ReportID").lValue & "$;$0"
 					oNode.sImage = oClientInfo.sWebPageRoot & "/images/tasks/task_main_1.gif"
 					aryNodes.Add(oNode)

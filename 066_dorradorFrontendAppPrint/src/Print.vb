@@ -37,14 +37,14 @@ Public Class Print
 	Public Function gbNew(ByVal oClientInfo As ClientInfo, ByVal lID As Int32, Optional ByVal lFormID As Int32 = Nothing, Optional ByVal lPrintType As wfDesignModeEnum = DataFunctions.wfDesignModeEnum.Report) As Boolean
 		' Clears earlier values so a reused object does not carry over an old job.
 		mbClear()
-		oMember.set_Prop("ReportID", (lID))
-		oMember.set_Prop("PrintType", (lPrintType))
+		oMember.Prop("ReportID") = (lID)
+		oMember.Prop("PrintType") = (lPrintType)
 		' For Int32, Nothing is 0. Only Report and DataView look up the FormID from
 		' tdCustomReports, so Order and Reminder keep 0 when none is passed.
 		If (lPrintType = wfDesignModeEnum.Report Or lPrintType = wfDesignModeEnum.DataView) And lFormID = Nothing Then
 			lFormID = DataMethods.glGetDBValue(oClientInfo, "FormID", "tdCustomReports", "ReportID=" & lID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 		End If
-		oMember.set_Prop("FormID", (lFormID))
+		oMember.Prop("FormID") = (lFormID)
 		gbNew = True
 	End Function
 

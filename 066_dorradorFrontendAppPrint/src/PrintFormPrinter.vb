@@ -150,12 +150,12 @@ Public Class PrintFormPrinter
 
 	Private Shared Function msGetPrinterPathBySysEvent(ByVal oClientInfo As ClientInfo, ByVal lFormID As Int32, Optional ByVal sUser As String = "", Optional ByVal sPrinterPath As String = "") As String
 		Dim oDYN As New DynamicObject
-		oDYN.set_Prop("PrinterPath", sPrinterPath)
-		oDYN.set_Prop("FormID", lFormID)
-		oDYN.set_Prop("UserName", sUser)
+		oDYN.Prop("PrinterPath") = sPrinterPath
+		oDYN.Prop("FormID") = lFormID
+		oDYN.Prop("UserName") = sUser
 		' Handlers of this event may replace PrinterPath, and whatever they leave is returned,
 		' even when the lookup found nothing.
 		SysEvents.gbRaiseAfterEventObject(oClientInfo, "AspPrintPrintFormPrinter", "GetPrinterPath", "", oDYN)
-		Return oDYN.get_sProp("PrinterPath")
+		Return oDYN.sProp("PrinterPath")
 	End Function
 End Class

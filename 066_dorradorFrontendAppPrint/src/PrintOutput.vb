@@ -50,7 +50,7 @@ Public Class PrintOutput
 
             ' moClientinfo is only assigned in fsHTML, so it holds whatever client info was
             ' last used there.
-            oPrint.gbNew(moClientinfo, lID, 0, wfDesignModeEnum.Report)
+            oPrint.gbNew(moClientinfo, lID, 0, DataFunctions.wfDesignModeEnum.Report)
 
         End If
 
@@ -149,7 +149,7 @@ Public Class PrintOutput
         ' Stored here because bAdd by ID and mbSetReportParams use moClientinfo.
         moClientinfo = oClientinfo
 
-        fs.bAppend(gfsGetMasterReportHTML(moClientinfo, Me, False, 100).sString)
+        fs.bAppend(DataFunctions.gfsGetMasterReportHTML(moClientinfo, Me, False, 100).sString)
 
         fsHTML = fs
 
@@ -163,7 +163,7 @@ Public Class PrintOutput
 
         oPrint = New Print
         ' The main report is added first and its subreports follow it.
-        oPrint.gbNew(oClientinfo, lID, glGetDBValue(oClientinfo, "FormID", "tdCustomReports", "ReportID=" & lID), wfDesignModeEnum.Report)
+        oPrint.gbNew(oClientinfo, lID, glGetDBValue(oClientinfo, "FormID", "tdCustomReports", "ReportID=" & lID), DataFunctions.wfDesignModeEnum.Report)
 
         bAdd(oPrint)
 
@@ -180,7 +180,7 @@ Public Class PrintOutput
 
             oPrint = New Print
             ' The join supplies each subreport's FormID from tdCustomReports.
-            oPrint.gbNew(oClientinfo, oRS.Item("SubReportID").lValue, oRS.Item("FormID").lValue, wfDesignModeEnum.Report)
+            oPrint.gbNew(oClientinfo, oRS.Item("SubReportID").lValue, oRS.Item("FormID").lValue, DataFunctions.wfDesignModeEnum.Report)
             bAdd(oPrint)
 
             oRS.MoveNext()

@@ -188,7 +188,7 @@ Partial Public Class ToolFunctions
                 oClientInfo.LogSysEvent("ServerPrintTransfer-Error writing tdGeneralProperties:" & sDel)
                 Return False
             End Try
-            Call gbAddDocPermission(oClientInfo, lDocumentID, Permissions.wfEnumPermissions.Execute)
+            Call gbAddDocPermission(oClientInfo, lDocumentID, Permissions.wfEnumPermissions.wfPermissionAllowed)
             abyFileContent = galGetDocumentBinaryData(oClientInfo, lDocumentID)
             ' The file content is already loaded, so the throttle below only delays the return and
             ' never turns it into False.

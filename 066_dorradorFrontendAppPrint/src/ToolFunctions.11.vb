@@ -86,7 +86,7 @@ Partial Public Class ToolFunctions
                 Dim lDocumentID As Integer = rs("DocumentID").lValue
                 ' Documents the current user may not read are skipped silently and do not
                 ' appear in the returned list.
-                If gbCheckDocPermission(oClientInfo, lDocumentID, Document.DocPermissions.AccessRightsEnum.R) Then
+                If gbCheckDocPermission(oClientInfo, lDocumentID, Document.DocPermissions.AccessRightsEnum.PermRead) Then
                     ' Derives a name per attached document from the main file. Example:
                     ' "SmartReportPrint_3_638.pdf" with document 42 becomes
                     ' "SmartReportPrint_3_638_42.pdf". Replace removes every occurrence, not
@@ -144,7 +144,7 @@ Partial Public Class ToolFunctions
     Public Shared Function gbCreateServerPrintDocument(ByVal oClientInfo As dorrador.Sys.Data.ClientInfo,
                                                        ByVal lDocumentID As Integer, ByVal sFileName As String, ByVal sPrinterPath As String) As Boolean
         ' Only a missing read permission yields False; every other path returns True.
-        If Not dorrador.Sys.Document.DocPermissions.gbCheckDocPermission(oClientInfo, lDocumentID, Document.DocPermissions.AccessRightsEnum.R) Then
+        If Not dorrador.Sys.Document.DocPermissions.gbCheckDocPermission(oClientInfo, lDocumentID, Document.DocPermissions.AccessRightsEnum.PermRead) Then
             Return False
         End If
         Dim sServerPrintPath As String = GeneralProperties.gsGetGeneralProperty(oClientInfo, "ServerPrintPath")

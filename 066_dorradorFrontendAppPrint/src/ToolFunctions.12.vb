@@ -385,7 +385,7 @@ Partial Public Class ToolFunctions
         If fsHTML Is Nothing Then
             ' The session is switched to PDF mode only when the HTML is built here. HTML
             ' handed in by the caller is used as it is.
-            oClientInfo.oSessionCache.gbSetValue("AspPrint", "Mode", "Pdf")
+            oClientInfo.oSessionCache.gbSetValue("AspPrint", "Mode", "Pdf", -1)
 
             If lFormID = 0 AndAlso lSmartReportID <> 0 Then
                 'SmartReport

@@ -171,13 +171,13 @@ Partial Public Class ToolFunctions
 		End If
 
 		Dim oPara As New DynamicObject
-		oPara.set_Prop("PDFBackGroundDoc", lBackGroundDocID)
-		oPara.set_Prop("PDFBackGroundDocFirstPage", lBackGroundDocIDFirstPage)
-		oPara.set_Prop("PDFAppendDoc", lAppenDocID)
-		oPara.set_Prop("OrderType", lOrderType)
-		oPara.set_Prop("OrderID", lOrderID)
-		oPara.set_Prop("PrintFormID", lPrintFormID)
-		oPara.set_Prop("SmartReportID", lSmartReportID)
+		oPara.Prop("PDFBackGroundDoc") = lBackGroundDocID
+		oPara.Prop("PDFBackGroundDocFirstPage") = lBackGroundDocIDFirstPage
+		oPara.Prop("PDFAppendDoc") = lAppenDocID
+		oPara.Prop("OrderType") = lOrderType
+		oPara.Prop("OrderID") = lOrderID
+		oPara.Prop("PrintFormID") = lPrintFormID
+		oPara.Prop("SmartReportID") = lSmartReportID
 
 		' Handlers of the after event may replace all three document IDs, and the ByRef outputs
 		' take whatever they leave. If no row matched, the caller's incoming values pass through
@@ -203,8 +203,8 @@ Partial Public Class ToolFunctions
 		End If
 
 		Dim oPara As New DynamicObject
-		oPara.set_Prop("OrderType", sOrderType)
-		oPara.set_Prop("OrderID", lOrderID)
+		oPara.Prop("OrderType") = sOrderType
+		oPara.Prop("OrderID") = lOrderID
 		' The before event fires even when the property below turns marking off.
 		SysEvents.gbRaiseBeforeEventObject(oClientInfo, "AspPrint", "SetPrintedStateFromMail", "", oPara)
 
@@ -287,13 +287,13 @@ Partial Public Class ToolFunctions
 			lOrderType = 2
 		End If
 
-		' With neither form nor report given, this tries the Invoice, then Order, then
-		' DeliveryNote print settings. The first that yields anything wins, and only its first
+		' With neither form nor report given, this tries the e-mail as PDF, then e-mail default,
+		' then direct or server print settings. The first that yields anything wins, and only its first
 		' semicolon entry is used.
 		If lFormID = 0 AndAlso lSmartReportID = 0 Then
-			Dim sFormsToPrint As String = gsGetFormsToPrint(oClientInfo, lOrderID.ToString, sOrderType, False, wfEnumPrintFormTypes.Invoice, True)
-			If sFormsToPrint = "" Then sFormsToPrint = gsGetFormsToPrint(oClientInfo, lOrderID.ToString, sOrderType, False, wfEnumPrintFormTypes.Order, True)
-			If sFormsToPrint = "" Then sFormsToPrint = gsGetFormsToPrint(oClientInfo, lOrderID.ToString, sOrderType, False, wfEnumPrintFormTypes.DeliveryNote, True)
+			Dim sFormsToPrint As String = gsGetFormsToPrint(oClientInfo, lOrderID.ToString, sOrderType, False, wfEnumPrintFormTypes.EMailAsPDF, True)
+			If sFormsToPrint = "" Then sFormsToPrint = gsGetFormsToPrint(oClientInfo, lOrderID.ToString, sOrderType, False, wfEnumPrintFormTypes.EMailDef, True)
+			If sFormsToPrint = "" Then sFormsToPrint = gsGetFormsToPrint(oClientInfo, lOrderID.ToString, sOrderType, False, wfEnumPrintFormTypes.DirectOrServer, True)
 			Dim sForm As String = sFormsToPrint
 
 			If InStr(1, sFormsToPrint, ";", True) > 0 Then
@@ -345,7 +345,7 @@ Partial Public Class ToolFunctions
 		If lOrderType <> wfEnumOrderType.Sales AndAlso lOrderType <> wfEnumOrderType.Purchase Then Return False
 		If lOrderID = 0 Then Return False
 		If bSalesOrder = False Then sOrderType = "PurchaseOrders"
-		Dim sFormsToPrint As String = gsGetFormsToPrint(oClientInfo, lOrderID.ToString, sOrderType, False, wfEnumPrintFormTypes.ServerPrint, True)
+		Dim sFormsToPrint As String = gsGetFormsToPrint(oClientInfo, lOrderID.ToString, sOrderType, False, wfEnumPrintFormTypes.Server, True)
 		If sFormsToPrint = "" Then Return False
 		Dim aForms() As String = sFormsToPrint.Split(";"c)
 		For Each sForm As String In aForms

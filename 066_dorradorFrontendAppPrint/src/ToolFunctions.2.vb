@@ -51,25 +51,25 @@ Partial Public Class ToolFunctions
                     ' The recipient is searched for in this order: the order's contact, then the
                     ' customer's address, then the prospect's address. A recipient passed in by
                     ' the caller skips the whole search.
-                    lAddressID = glGetDBValue(oClientInfo, "ContactID", "tdSalesOrders", "OrderID=" & lOrderID, , DataSource:=wfEnumDataSources.wfDataSourceData)
+                    lAddressID = glGetDBValue(oClientInfo, "ContactID", "tdSalesOrders", "OrderID=" & lOrderID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
 
                     If lAddressID > 0 Then
-                        sEMailTo = gsGetDBValue(oClientInfo, "Email", "tdContacts", "ContactID=" & lAddressID, , DataSource:=wfEnumDataSources.wfDataSourceData)
+                        sEMailTo = gsGetDBValue(oClientInfo, "Email", "tdContacts", "ContactID=" & lAddressID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
                     Else
-                        Dim lCustomerID As Integer = glGetDBValue(oClientInfo, "CustomerID", "tdSalesOrders", "OrderID=" & lOrderID, , DataSource:=wfEnumDataSources.wfDataSourceData)
-                        lAddressID = glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" & lCustomerID, , DataSource:=wfEnumDataSources.wfDataSourceData)
-                        sEMailTo = gsGetDBValue(oClientInfo, "Email", "tdAddresses", "AddressID=" & lAddressID, , DataSource:=wfEnumDataSources.wfDataSourceData)
+                        Dim lCustomerID As Integer = glGetDBValue(oClientInfo, "CustomerID", "tdSalesOrders", "OrderID=" & lOrderID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
+                        lAddressID = glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" & lCustomerID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
+                        sEMailTo = gsGetDBValue(oClientInfo, "Email", "tdAddresses", "AddressID=" & lAddressID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
                     End If
                     ' This also runs when a contact exists but has no e-mail, so a contact without
                     ' an address falls through to the prospect.
                     If sEMailTo = "" Then
-                        Dim lProspectID As Integer = glGetDBValue(oClientInfo, "ProspectID", "tdSalesOrders", "OrderID=" & lOrderID, , DataSource:=wfEnumDataSources.wfDataSourceData)
-                        lAddressID = glGetDBValue(oClientInfo, "AddressID", "tdProspects", "ProspectID=" & lProspectID, , DataSource:=wfEnumDataSources.wfDataSourceData)
-                        sEMailTo = gsGetDBValue(oClientInfo, "Email", "tdAddresses", "AddressID=" & lAddressID, , DataSource:=wfEnumDataSources.wfDataSourceData)
+                        Dim lProspectID As Integer = glGetDBValue(oClientInfo, "ProspectID", "tdSalesOrders", "OrderID=" & lOrderID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
+                        lAddressID = glGetDBValue(oClientInfo, "AddressID", "tdProspects", "ProspectID=" & lProspectID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
+                        sEMailTo = gsGetDBValue(oClientInfo, "Email", "tdAddresses", "AddressID=" & lAddressID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
                     End If
                 End If
 
-                sOrderNumber = gsGetDBValue(oClientInfo, "Ordernumber", "tdSalesOrders", "OrderID=" & lOrderID, , DataSource:=wfEnumDataSources.wfDataSourceData)
+                sOrderNumber = gsGetDBValue(oClientInfo, "Ordernumber", "tdSalesOrders", "OrderID=" & lOrderID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
 
                 If sNonHTMLBody = "" Then
                     sNonHTMLBody = Sys.Main.Dictionary.gsTranslate(oClientInfo, "Sehr geehrter Kunde, Ihnen wurde ein Beleg als E-Mail-Anhang gesendet.Öffnen Sie den Anhang mit Ihrem Browser. (empf. MS-Internet-Explorer ab Version 5.0)." & Sys.Tools.StringFunctions.vbCrLf() & "Sollte Ihr Browser einige Zeichen nicht korrekt darstellen, wählen Sie bitte unter Ansicht/Codierung -Unicode- aus.")
@@ -77,29 +77,29 @@ Partial Public Class ToolFunctions
                 ' This overwrites whatever ID the search found. The order's own AddressID is
                 ' always the one appended to the recipient, even when the caller supplied
                 ' sEMailTo.
-                lAddressID = glGetDBValue(oClientInfo, "AddressID", "tdSalesOrders", "OrderID=" & lOrderID, , DataSource:=wfEnumDataSources.wfDataSourceData)
+                lAddressID = glGetDBValue(oClientInfo, "AddressID", "tdSalesOrders", "OrderID=" & lOrderID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
 
             Case "Purchase", "PurchaseOrders"
                 sType = "Purchase"
 
                 ' nach dem ersten Kontakt des Vorgangs mit einer Mailadresse suchen
                 If sEMailTo = "" Then
-                    lAddressID = glGetDBValue(oClientInfo, "ContactID", "tdPurchaseOrders", "OrderID=" & lOrderID, , DataSource:=wfEnumDataSources.wfDataSourceData)
+                    lAddressID = glGetDBValue(oClientInfo, "ContactID", "tdPurchaseOrders", "OrderID=" & lOrderID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
                     If lAddressID > 0 Then
-                        sEMailTo = gsGetDBValue(oClientInfo, "Email", "tdContacts", "ContactID=" & lAddressID, , DataSource:=wfEnumDataSources.wfDataSourceData)
+                        sEMailTo = gsGetDBValue(oClientInfo, "Email", "tdContacts", "ContactID=" & lAddressID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
                     Else
-                        Dim lSupplierID As Integer = glGetDBValue(oClientInfo, "SupplierID", "tdPurchaseOrders", "OrderID=" & lOrderID, , DataSource:=wfEnumDataSources.wfDataSourceData)
-                        lAddressID = glGetDBValue(oClientInfo, "AddressID", "tdSuppliers", "SupplierID=" & lSupplierID, , DataSource:=wfEnumDataSources.wfDataSourceData)
-                        sEMailTo = gsGetDBValue(oClientInfo, "Email", "tdAddresses", "AddressID=" & lAddressID, , DataSource:=wfEnumDataSources.wfDataSourceData)
+                        Dim lSupplierID As Integer = glGetDBValue(oClientInfo, "SupplierID", "tdPurchaseOrders", "OrderID=" & lOrderID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
+                        lAddressID = glGetDBValue(oClientInfo, "AddressID", "tdSuppliers", "SupplierID=" & lSupplierID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
+                        sEMailTo = gsGetDBValue(oClientInfo, "Email", "tdAddresses", "AddressID=" & lAddressID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
                     End If
                 End If
-                sOrderNumber = gsGetDBValue(oClientInfo, "Ordernumber", "tdPurchaseOrders", "OrderID=" & lOrderID, , DataSource:=wfEnumDataSources.wfDataSourceData)
+                sOrderNumber = gsGetDBValue(oClientInfo, "Ordernumber", "tdPurchaseOrders", "OrderID=" & lOrderID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
 
                 If sNonHTMLBody = "" Then
                     sNonHTMLBody = Sys.Main.Dictionary.gsTranslate(oClientInfo, "Sehr geehrter Kunde, Ihnen wurde ein Beleg als E-Mail-Anhang gesendet.Öffnen Sie den Anhang mit Ihrem Browser. (empf. MS-Internet-Explorer ab Version 5.0)." & Sys.Tools.StringFunctions.vbCrLf() & "Sollte Ihr Browser einige Zeichen nicht korrekt darstellen, wählen Sie bitte unter Ansicht/Codierung -Unicode- aus.")
                 End If
                 ' As with sales, the order's AddressID replaces the ID used for the lookup.
-                lAddressID = glGetDBValue(oClientInfo, "AddressID", "tdPurchaseOrders", "OrderID=" & lOrderID, , DataSource:=wfEnumDataSources.wfDataSourceData)
+                lAddressID = glGetDBValue(oClientInfo, "AddressID", "tdPurchaseOrders", "OrderID=" & lOrderID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
 
             ' Reminders leave sOrderNumber empty and get no default plain text body. lAddressID
             ' stays 0 when the caller passes a recipient.
@@ -107,9 +107,9 @@ Partial Public Class ToolFunctions
                 If sEMailTo = "" Then
                     Dim lCustomerID As Integer
                     ' For reminders, lOrderID is read as a ReminderID.
-                    lCustomerID = glGetDBValue(oClientInfo, "CustomerID", "tdReminderResults", "ReminderID=" & lOrderID, , DataSource:=wfEnumDataSources.wfDataSourceData)
-                    lAddressID = glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" & lCustomerID, , DataSource:=wfEnumDataSources.wfDataSourceData)
-                    sEMailTo = gsGetDBValue(oClientInfo, "Email", "tdAddresses", "AddressID=" & lAddressID, , DataSource:=wfEnumDataSources.wfDataSourceData)
+                    lCustomerID = glGetDBValue(oClientInfo, "CustomerID", "tdReminderResults", "ReminderID=" & lOrderID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
+                    lAddressID = glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" & lCustomerID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
+                    sEMailTo = gsGetDBValue(oClientInfo, "Email", "tdAddresses", "AddressID=" & lAddressID, , nDataSource:=wfEnumDataSources.wfDataSourceData)
                 End If
         End Select
         sHTMLBody = DataFunctions.gfsGetOrderHTML(oClientInfo, lOrderID, lFormID, sType, False, 100, 0D, 0D, 0D, 0D)
@@ -119,13 +119,13 @@ Partial Public Class ToolFunctions
         If sEMailFrom = "" Then
             ' The sender is looked up by the current user's initials in the system database. A
             ' fixed default sender is used when no value is found.
-            sEMailFrom = gsGetDBValue(oClientInfo, "UserEmail", "tsUsers", "Userinitials=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), "order@vendor.example", DataSource:=wfEnumDataSources.wfDataSourceData)
+            sEMailFrom = gsGetDBValue(oClientInfo, "UserEmail", "tsUsers", "Userinitials=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), "order@vendor.example", nDataSource:=wfEnumDataSources.wfDataSourceData)
         End If
 
         If bAsHTML Then
             ' Mail als HTML, im Text kein Anhang
 
-            Dim lSalesContactTypeID As Integer = glGetDBValue(oClientInfo, "TypeID", "tdSalesContactTypes", "TypeDesc LIKE '%Email%'", DefaultValue:=1, DataSource:=wfEnumDataSources.wfDataSourceData)
+            Dim lSalesContactTypeID As Integer = glGetDBValue(oClientInfo, "TypeID", "tdSalesContactTypes", "TypeDesc LIKE '%Email%'", lDefault:=1, nDataSource:=wfEnumDataSources.wfDataSourceData)
             Dim lMailID As Integer
             Dim lOutlookID As Integer
             ' The recipient is passed as mail address and address ID joined by "$,$". Address ID
@@ -163,7 +163,7 @@ Partial Public Class ToolFunctions
             oFile.Write(Sys.Tools.StringFunctions.Replace(sHTMLBody.sString, "€", "&euro;", True))
             oFile.Close()
 
-            Dim lSalesContactTypeID As Integer = glGetDBValue(oClientInfo, "TOP 1 TypeID", "tdSalesContactTypes", "TypeDesc LIKE '%Email%'", DefaultValue:=1, DataSource:=wfEnumDataSources.wfDataSourceData)
+            Dim lSalesContactTypeID As Integer = glGetDBValue(oClientInfo, "TOP 1 TypeID", "tdSalesContactTypes", "TypeDesc LIKE '%Email%'", lDefault:=1, nDataSource:=wfEnumDataSources.wfDataSourceData)
             ' The ID is reserved before the insert because it must also be handed to gbSaveMail
             ' below.
             Dim lDocumentID As Integer = Sys.Data.RecordID.glGetNextRecordID(oClientInfo, "tdDocuments")

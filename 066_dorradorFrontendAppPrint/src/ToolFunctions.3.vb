@@ -6,6 +6,10 @@ Imports dorrador.Sys.Main
 Imports dorrador.Sys.Tools
 
 Partial Public Class ToolFunctions
+    Private Const wfDBSh As dorrador.Sys.Data.PublicEnums.wfEnumDataSources = dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData
+    Private Const wfWebDocuments As dorrador.Sys.Data.PublicEnums.wfEnumDataSources = dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDocuments
+    Private Const wfRunningDatabase As dorrador.Sys.Data.PublicEnums.wfEnumDataSources = dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem
+    Private Const wfCnDeffinition As dorrador.Sys.Data.PublicEnums.wfEnumDataSources = dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData
 
 #Region "Documents"
 
@@ -22,7 +26,7 @@ Partial Public Class ToolFunctions
         Dim sAddressLanguage As String = ""
         Dim sOrderTypeDesc As String
         Dim sOrderNumber As String = ""
-        Dim oEvent As New Tools.DynamicObject
+        Dim oEvent As New dorrador.Sys.Tools.DynamicObject
         oEvent.Prop("CurrType") = sCurrType
         oEvent.Prop("OrderID") = lOrderID
         oEvent.Prop("DocumentDesc") = sDocumentDesc
@@ -387,7 +391,7 @@ Partial Public Class ToolFunctions
 
         ' A new object carries the normalised type and the final description to the after
         ' hook. Whatever that hook leaves in DocumentDesc is the value returned.
-        oEvent = New Tools.DynamicObject
+        oEvent = New dorrador.Sys.Tools.DynamicObject
         oEvent.Prop("CurrType") = sCurrType
         oEvent.Prop("OrderID") = lOrderID
         oEvent.Prop("DocumentDesc") = sDocumentDesc

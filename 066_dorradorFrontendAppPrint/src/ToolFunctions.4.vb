@@ -124,7 +124,7 @@ Partial Public Class ToolFunctions
       fsDocument.bAppend(oSmartReport.gsGetHTML)
 
     Else
-      fsDocument = DataFunctions.gfsGetOrderHTML(oClientInfo, lOrderID, lFormID, sOrderType, , 100)
+      fsDocument = DataFunctions.gfsGetOrderHTML(oClientInfo, lOrderID, lFormID, sOrderType, False, 100)
 
       ' This must run after gfsGetOrderHTML. When no form was passed, the form ID is read from the
       ' session value that call left under Print/GetOrderHTML, defaulting to 0.
@@ -146,7 +146,7 @@ Partial Public Class ToolFunctions
     If bAsPDF Then sFileName = sDocumentDesc
 
     If bOnlyPDFContent Then
-      Dim oPDF As PDFDocument = goCreatePDFDocument(oClientInfo, lFormID, fsDocument.sString, , , bNoBackgroundDoc, lOrderType, lOrderID, lSmartReportID)
+      Dim oPDF As PDFDocument = goCreatePDFDocument(oClientInfo, lFormID, fsDocument.sString, 0, 0, bNoBackgroundDoc, lOrderType, lOrderID, lSmartReportID)
 
       Dim oEventParams As New DynamicObject
       oEventParams.Prop("PDF") = oPDF
@@ -155,7 +155,7 @@ Partial Public Class ToolFunctions
       oEventParams.Prop("OrderID") = lOrderID
       ' The event is raised before oPDFStream is read, so the bytes returned are taken from the
       ' PDF object after handlers have run. The same order holds in glString2Document.
-      SysEvents.gbRaiseBeforeEventObject(oClientInfo, "StringToDocument", "OnPDFCreated", , oEventParams)
+      SysEvents.gbRaiseBeforeEventObject(oClientInfo, "StringToDocument", "OnPDFCreated", "", oEventParams)
 
       abPDFContent = oPDF.oPDFStream
       oPDF.bClear()
@@ -267,9 +267,9 @@ Partial Public Class ToolFunctions
           ' Only this path honours bUseFixedSize; the file path below always uses the default
           ' size.
           If bUseFixedSize Then
-            oPDF = goCreatePDFDocument(oClientInfo, lPrintFormID, ofsHTML.sString, dPageWidth, dPageHeight, , lOrderType, lOrderID)
+            oPDF = goCreatePDFDocument(oClientInfo, lPrintFormID, ofsHTML.sString, dPageWidth, dPageHeight, False, lOrderType, lOrderID)
           Else
-            oPDF = goCreatePDFDocument(oClientInfo, lPrintFormID, ofsHTML.sString, , , , lOrderType, lOrderID)
+            oPDF = goCreatePDFDocument(oClientInfo, lPrintFormID, ofsHTML.sString, 0, 0, False, lOrderType, lOrderID)
           End If
         Else
           oPDF = goGetSmartReportPDF(oClientInfo, ofsHTML.sString, lSmartReportID, lOrderType, lOrderID)
@@ -280,7 +280,7 @@ Partial Public Class ToolFunctions
         oEventParams.Prop("PrintFormID") = lPrintFormID
         oEventParams.Prop("OrderType") = lOrderType
         oEventParams.Prop("OrderID") = lOrderID
-        SysEvents.gbRaiseBeforeEventObject(oClientInfo, "StringToDocument", "OnPDFCreated", , oEventParams)
+        SysEvents.gbRaiseBeforeEventObject(oClientInfo, "StringToDocument", "OnPDFCreated", "", oEventParams)
 
         abContent = oPDF.oPDFStream
         oPDF.bClear()
@@ -340,8 +340,8 @@ Partial Public Class ToolFunctions
 
         sWhere = "EntityID=6000 AND ItemID=" & lDocID & " AND UserType=-1 AND UserName=" & DataTools.gsStr2Sql(sUserGroupAll)
 
-        If Not DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceData) Then
-          DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData)
+        If Not DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sWhere, wfEnumDataSources.wfDataSourceData) Then
+          DataMethods2.glDBExecute(oClientInfo, sSQL, wfEnumDataSources.wfDataSourceData)
         End If
       End If
 
@@ -357,8 +357,8 @@ Partial Public Class ToolFunctions
         sSQL = StringFunctions.Replace(sSQL, "$5$", "3", True)
         sWhere = "EntityID=6000 AND ItemID=" & lDocID & " AND UserType=-1 AND UserName=" & DataTools.gsStr2Sql(sUserGroupRead)
 
-        If Not DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceData) Then
-          DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData)
+        If Not DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sWhere, wfEnumDataSources.wfDataSourceData) Then
+          DataMethods2.glDBExecute(oClientInfo, sSQL, wfEnumDataSources.wfDataSourceData)
         End If
       End If
 
@@ -375,8 +375,8 @@ Partial Public Class ToolFunctions
 
         sWhere = "EntityID=6000 AND ItemID=" & lDocID & " AND UserType=0 AND UserName=" & DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser)
 
-        If Not DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceData) Then
-          DataMethods2.glDBExecute(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceData)
+        If Not DataMethods.gbDBExists(oClientInfo, "ItemID", "tsSecItemApprovals", sWhere, wfEnumDataSources.wfDataSourceData) Then
+          DataMethods2.glDBExecute(oClientInfo, sSQL, wfEnumDataSources.wfDataSourceData)
         End If
       Catch ex As Exception
 
@@ -423,7 +423,7 @@ Partial Public Class ToolFunctions
         Dim oPDF As PDFDocument = Nothing
         If lSmartReportID = 0 Then
           ' Only form PDFs get the € replacement; the smart report receives the HTML unchanged.
-          oPDF = goCreatePDFDocument(oClientInfo, lPrintFormID, cleanHTML, , , , lOrderType, lOrderID)
+          oPDF = goCreatePDFDocument(oClientInfo, lPrintFormID, cleanHTML, 0, 0, False, lOrderType, lOrderID)
         Else
           oPDF = goGetSmartReportPDF(oClientInfo, ofsHTML.sString, lSmartReportID, lOrderType, lOrderID)
         End If
@@ -433,7 +433,7 @@ Partial Public Class ToolFunctions
         oEventParams.Prop("PrintFormID") = lPrintFormID
         oEventParams.Prop("OrderType") = lOrderType
         oEventParams.Prop("OrderID") = lOrderID
-        SysEvents.gbRaiseBeforeEventObject(oClientInfo, "StringToDocument", "OnPDFCreated", , oEventParams)
+        SysEvents.gbRaiseBeforeEventObject(oClientInfo, "StringToDocument", "OnPDFCreated", "", oEventParams)
 
         oPDF.bSaveToFile(StringFunctions.Replace(sDocFilePath, "*", "_", True))
         oPDF.bClear()
@@ -517,7 +517,7 @@ Partial Public Class ToolFunctions
 
 
           oDataView.bInit(oClientInfo, lUserDataViewID)
-          oViewTables = oDataView.DataViewTables()
+          oViewTables = oDataView.DataViewTables
 
           rsOut = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL)
           i = 1

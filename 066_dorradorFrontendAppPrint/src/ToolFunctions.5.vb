@@ -278,16 +278,16 @@ Partial Public Class ToolFunctions
 
                     ' Value 1 takes the fields from a report business task and value 2 from a
                     ' user data view. Value 0 leaves the result Nothing.
-                    Select Case glGetDBValue(oClientInfo, "DataSourceType", "tdCustomReports", "ReportID=" & glCInt(sReportID), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
+                    Select Case glGetDBValue(oClientInfo, "DataSourceType", "tdCustomReports", "ReportID=" & glCInt(sReportID), 0, wfEnumDataSources.wfDataSourceData)
                         Case 0
                         Case 1
-                            sModulName = gsGetDBValue(oClientInfo, "ReportingPage", "tdCustomReports", "ReportID=" & glCInt(sReportID), "", PublicEnums.wfEnumDataSources.wfDataSourceData)
+                            sModulName = gsGetDBValue(oClientInfo, "ReportingPage", "tdCustomReports", "ReportID=" & glCInt(sReportID), "", wfEnumDataSources.wfDataSourceData)
 
-                            sBusinessTaskName = gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", "ReportingName=" & gs2Sql(sModulName), "", PublicEnums.wfEnumDataSources.wfDataSourceSystem)
+                            sBusinessTaskName = gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", "ReportingName=" & gs2Sql(sModulName), "", wfEnumDataSources.wfDataSourceSystem)
 
-                            sFieldName = gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName=" & gs2Sql(sModulName), "", PublicEnums.wfEnumDataSources.wfDataSourceSystem)
+                            sFieldName = gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName=" & gs2Sql(sModulName), "", wfEnumDataSources.wfDataSourceSystem)
 
-                            sBusinessTaskFullName = gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", "ReportingName=" & gs2Sql(sModulName), "", PublicEnums.wfEnumDataSources.wfDataSourceSystem)
+                            sBusinessTaskFullName = gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", "ReportingName=" & gs2Sql(sModulName), "", wfEnumDataSources.wfDataSourceSystem)
 
                             ' Without a configured business component the standard report
                             ' class is used. Otherwise a configured full name wins. Failing
@@ -481,7 +481,7 @@ Partial Public Class ToolFunctions
                             oRpt = Nothing
 
                         Case 2
-                            lDV = glGetDBValue(oClientInfo, "UserDataViewID", "tdCustomReports", "ReportID=" & glCInt(sReportID), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
+                            lDV = glGetDBValue(oClientInfo, "UserDataViewID", "tdCustomReports", "ReportID=" & glCInt(sReportID), 0, wfEnumDataSources.wfDataSourceData)
                             oDVTemp.bInit(oClientInfo, lDV)
 
                             colFieldProperties = DataViewTools.gcolGetUserDataViewFieldsAll(oClientInfo, lDV, "*")
@@ -582,7 +582,7 @@ Partial Public Class ToolFunctions
                             ' tsFilterFieldsPrivate are left out. This costs one count query
                             ' per column.
                             If (InStr(1, rsTemp.Fields(i).Name, "hidden", False) = 0 And InStr(1, rsTemp.Fields(i).Name, "Entity", False) = 0) _
-                            And DataMethods.glGetDBCount(oClientInfo, "tsFilterFieldsPrivate", "FieldName=" & gsStr2Sql(rsTemp.Fields(i).Name), "*", PublicEnums.wfEnumDataSources.wfDataSourceSystem) = 0 Then
+                            And DataMethods.glGetDBCount(oClientInfo, "tsFilterFieldsPrivate", "FieldName=" & gsStr2Sql(rsTemp.Fields(i).Name), "*", wfEnumDataSources.wfDataSourceSystem) = 0 Then
 
                                 rsOutput.AddNew()
                                 rsOutput.Fields("Actionid").Value = 150 + i

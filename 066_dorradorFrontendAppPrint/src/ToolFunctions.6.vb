@@ -113,7 +113,7 @@ Partial Public Class ToolFunctions
             'Benutzer-Events
             Dim oDoc = New DynamicObject
             oDoc.Prop("ActionText") = sActionText
-            SysEvents.gbRaiseBeforeEventObject(oClientInfo, "PrintTools", "FillBarcodes", , oDoc)
+            SysEvents.gbRaiseBeforeEventObject(oClientInfo, "PrintTools", "FillBarcodes", "", oDoc)
             If oDoc.sProp("FillBarcode") <> "" Then
                 'direkt zurücksetzen
                 Return oDoc.sProp("FillBarcode")
@@ -190,7 +190,7 @@ Partial Public Class ToolFunctions
                         sBarcodeText = oDataFunctions.msInsertData(sBarcodeText)
                         sBarcodeText = oDataFunctions.gsExecuteSQL(sBarcodeText)
                     End If
-                    Dim oImage = FrontendSystem.AspTools.BarCode.goDisplayBarcode(sBarcodeText, , iWeight, iSize)
+                    Dim oImage = FrontendSystem.AspTools.BarCode.goDisplayBarcode(sBarcodeText, False, iWeight, iSize)
                     oImage.Save(oStream, System.Drawing.Imaging.ImageFormat.Png)
                     oStream.Seek(0, SeekOrigin.Begin)
                     ' The array has exactly the stream length after rewinding, so the whole PNG is
@@ -563,7 +563,7 @@ Partial Public Class ToolFunctions
         Try
 
             'exklusiver dbLock bei Fehler kein true
-            If SysLocks.gbSetSysLock(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumSysLockTypes.lckOptions, "PrintFormActions", "AddUserField", sLockID) = False Then
+            If SysLocks.gbSetSysLock(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumSysLockTypes.wfSysLockTypeExclusive, "PrintFormActions", "AddUserField", sLockID) = False Then
                 ' Returns False with no changes when the lock cannot be taken.
                 Return False
             End If

@@ -330,7 +330,7 @@ Partial Public Class ToolFunctions
                     Dim vntPrintInfoText As String()
                     Dim lFormCnt As Integer
                     If bUseServerPrintForms Then
-                        sFormsToPrint = BusinessTasks.PrintServices.ToolFunctions.gsGetFormsToPrint(oClientInfo, sRecordID, sOrderType, False, BusinessTasks.PrintServices.ToolFunctions.wfEnumPrintFormTypes.Original, True)
+                        sFormsToPrint = BusinessTasks.PrintServices.ToolFunctions.gsGetFormsToPrint(oClientInfo, sRecordID, sOrderType, False, BusinessTasks.PrintServices.ToolFunctions.wfEnumPrintFormTypes.DirectOrServer, True)
                         vntPrintInfoText = Sys.Tools.StringFunctions.Split(sFormsToPrint, ";")
                         sPrintInfoText = Sys.Data.ClientValues.gsGetClientValue(oClientInfo, "PrintVariants_PrintInfoText2")
                     Else
@@ -412,7 +412,7 @@ Partial Public Class ToolFunctions
 
                             ' The CType and CInt conversions of sRecordID and sFormID throw for
                             ' non-numeric values, which ends the batch through the outer Catch.
-                            sServerPrintString = DataFunctions.gfsGetOrderHTML(oClientInfo, CType(sRecordID, Integer), Sys.Tools.DataTypeFunctions.glCInt(sFormID), sOrderType)
+                            sServerPrintString = DataFunctions.gfsGetOrderHTML(oClientInfo, CType(sRecordID, Integer), Sys.Tools.DataTypeFunctions.glCInt(sFormID), sOrderType, False)
 
                             Dim sPageDisplayParams As String
 
@@ -460,7 +460,7 @@ Partial Public Class ToolFunctions
                                 oProp.Prop("CopyCount") = lCopyCount
                                 oProp.Prop("Recordset") = rs
 
-                                Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "BatchPrintProcess", "ServerPrint", , oProp)
+                                Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "BatchPrintProcess", "ServerPrint", "", oProp)
 
                                 If oProp.bProp("CancelPrint", False) = True Then
                                     ' A handler that sets CancelPrint stops the whole batch, not
@@ -482,12 +482,12 @@ Partial Public Class ToolFunctions
 
 
                                 'Hier komplette Exportdatei Printdirectory + File + PrintInfo erstellen
-                                sPrint = gsCreateServerPrintFile(oClientInfo, sServerPrintString, bSmallPdf, CInt(sFormID),, sServerPrintPath, True, bIsPDF, 0, 0, sPrinter, lPrintType, lValue)
+                                sPrint = gsCreateServerPrintFile(oClientInfo, sServerPrintString, bSmallPdf, CInt(sFormID), "ServerPrintX.htm", sServerPrintPath, True, bIsPDF, 0, 0, sPrinter, lPrintType, lValue)
 
                                 ' The info file result is appended to the print file result after
                                 ' a ";".
                                 sPrint = sPrint & ";" & gsCreateServerPrintInfoFile(oClientInfo, sPrint,
-                                                                                lCopyCount, sPrinter,, lPrintType, lValue)
+                                                                                lCopyCount, sPrinter, "", lPrintType, lValue)
                             End If
 
                         End If

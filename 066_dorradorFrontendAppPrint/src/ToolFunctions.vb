@@ -400,7 +400,7 @@ ClientInfo, sServerPrintFilePath As String, lCopyCount As Integer, sPrinterPath 
 
         'Zugferd
         If lOrderID > 0 Then
-            If lOrderType = wfOrderType.Auftrag Then
+            If lOrderType = wfEnumOrderType.Sales Then
                 If gbCBool(gvntGetGeneralProperty(oClientInfo, "ZUGFeRD_Embedding", Nothing, 0, 0)) Then
                     Try
                         Dim sFrom As String = "tdSalesOrders so inner join tdSalesOrderTypes t on so.OrderType=t.OrderType"
@@ -420,7 +420,7 @@ ClientInfo, sServerPrintFilePath As String, lCopyCount As Integer, sPrinterPath 
                                 Else
                                     lSchema = lZugferdProfile
                                 End If
-                                oPDF.AddZUGFeRDContent(ZUGFeRDExport.gsGetZUGFeRDContent(oClientInfo, lOrderID, ZUGFeRDEnums.wfOrderType.Auftrag, lSchema), lSchema)
+                                oPDF.AddZUGFeRDContent(CallByName(CreateObject("dorrador.BusinessTasks.Sales.OrderTools", "dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRDExport"), "gsGetZUGFeRDContent", CallType.Method, oClientInfo, lOrderID, wfEnumOrderType.Sales, lSchema), lSchema)
 
                             End If
                         End If

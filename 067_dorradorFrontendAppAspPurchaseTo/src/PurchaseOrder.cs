@@ -221,6 +221,22 @@ namespace dorrador.BusinessTasks.Purchase.Orders
     public class PurchaseOrderPayments : PurchaseOrderItems
     {
         /// <summary>
+        /// Die Standardzahlung: die einzige, sonst die erste mit IsDefault; ist keine markiert, wird die erste markiert.
+        /// </summary>
+        public PurchaseOrderPayment oDefaultPayment
+        {
+            get
+            {
+                if (lCount() == 0) return null;
+                foreach (PurchaseOrderPayment oPayment in this)
+                    if (lCount() == 1 || oPayment.oMember.get_bProp("IsDefault", false)) return oPayment;
+                PurchaseOrderPayment oFirst = (PurchaseOrderPayment)this[0];
+                oFirst.oMember.set_Prop("IsDefault", -1);
+                return oFirst;
+            }
+        }
+
+        /// <summary>
         /// Setzt die Kartendaten auf die Zahlungen mit Kreditkarten-Kondition; false, wenn es keine Zahlung gibt.
         /// </summary>
         public bool gbSetCreditCard(ClientInfo oClientInfo, string sCreditCard, string sCreditCardNumber, int lCreditCardValidTo, string sCreditCardPermission = "", string sCreditCardHolder = "")
@@ -255,6 +271,50 @@ namespace dorrador.BusinessTasks.Purchase.Orders
 
     public class PurchaseOrderMethods
     {
+        /// <summary>
+        /// Stellt die Positionen nach einer Eigenschaft um (stabil; die Print-Engine sortiert so vor dem Druck).
+        /// </summary>
+        public static bool gbSortPos(ClientInfo oClientInfo, PurchaseOrder oOrder, string sProperty, bool bNumbers, bool bDate)
+        {
+            var aPos = new List<PurchaseOrderPos>();
+            foreach (PurchaseOrderPos oPos in oOrder.Positions) aPos.Add(oPos);
+            Func<PurchaseOrderPos, object> fKey = p => bNumbers ? (object)DataTypeFunctions.gcCCur(p.oMember.get_vntProp(sProperty, 0))
+                : bDate ? (object)DataTypeFunctions.gdtCDate(p.oMember.get_vntProp(sProperty, null)) : p.oMember.get_sProp(sProperty, "");
+            var aSorted = System.Linq.Enumerable.ToList(System.Linq.Enumerable.OrderBy(aPos, fKey));
+            oOrder.Positions.bClear();
+            foreach (var oPos in aSorted) oOrder.Positions.bAdd(oPos);
+            return true;
+        }
+
+        /// <summary>
+        /// Setzt den Vorgang auf gedruckt (OrderState 2 wie im Verkauf) und meldet SetPrintedState.
+        /// </summary>
+        /// <summary>
+        /// Nettogewicht des Vorgangs (NetWeightSum) aus Menge und Artikel-Nettogewicht der nicht gelöschten Artikelpositionen.
+        /// </summary>
+        public static bool gbCalcOrderNetWeight(ClientInfo oClientInfo, PurchaseOrder oOrder)
+        {
+            decimal cWeight = 0;
+            foreach (PurchaseOrderPos oPos in oOrder.Positions)
+            {
+                if (oPos.oMember.get_lProp("PosDeleted", 0) != 0 || oPos.oMember.get_lProp("PosType", 0) != (int)PublicEnums.wfEnumPurchasePosTypes.wfPurchasePosTypeArticle) continue;
+                cWeight += oPos.oMember.get_cProp("Quantity", 0) * DataMethods.gcGetDBValuePQ(oClientInfo, "ProductNetWeight", "tdProducts", "ProductID=@ProductID",
+                    new QueryParams("ProductID", oPos.oMember.get_lProp("ProductID", 0)), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            }
+            oOrder.oMember.set_Prop("NetWeightSum", cWeight);
+            oOrder.oMember.set_Prop("NetWeightSumCalc", -1);
+            return true;
+        }
+
+        public static bool gbSetPrintedState(ClientInfo oClientInfo, int lOrderID)
+        {
+            DataMethods2.glDBUpdate(oClientInfo, "tdPurchaseOrders", "OrderState=2", "OrderID=" + lOrderID);
+            DynamicObject oPara = new DynamicObject();
+            oPara.set_Prop("OrderID", lOrderID);
+            SysEvents.gbRaiseAfterEventObject(oClientInfo, "PurchaseOrderMethods", "SetPrintedState", "", oPara);
+            return true;
+        }
+
         /// <summary>
         /// Setzt Lieferant, Lieferantennummer, Matchcode, Währung und Steuerpflicht des Lieferanten.
         /// </summary>

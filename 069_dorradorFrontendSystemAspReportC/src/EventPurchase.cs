@@ -30,8 +30,8 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         public void OnBefore(ClientInfo oClientInfo, string sPublisher, string sEventName, string sParams, object oParam, ref bool bCancel, ref string sMsg)
         {
             DynamicObject oDynParam = (DynamicObject) oParam;
-            string sDataSource = oDynParam.sProp("DataSource").ToLower();
-            int lDataSourceType = oDynParam.lProp("DataSourceType");
+            string sDataSource = oDynParam.get_sProp("DataSource").ToLower();
+            int lDataSourceType = oDynParam.get_lProp("DataSourceType");
             // Only stored-procedure data sources are served; for every other type the report keeps
             // its own values because Value and UseValue are never set.
             if (lDataSourceType != (int) PublicEnums.wfEnumReportDataSourceTypes.rdsttSp) {
@@ -56,15 +56,15 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         /// Provides data for the main object.
         /// </summary>
         private void mGetPurchaseOrderField(ClientInfo oClientInfo, DynamicObject oDynParam) {
-            FrontendSystem.AspReports.SmartReport oReport=(FrontendSystem.AspReports.SmartReport)oDynParam.oProp("SmartReport");
-            BusinessTasks.Purchase.Orders.PurchaseOrder oOrder = (BusinessTasks.Purchase.Orders.PurchaseOrder)oReport.oUserParams.oProp("CurrentPurchaseOrder");
+            FrontendSystem.AspReports.SmartReport oReport=(FrontendSystem.AspReports.SmartReport)oDynParam.get_oProp("SmartReport");
+            BusinessTasks.Purchase.Orders.PurchaseOrder oOrder = (BusinessTasks.Purchase.Orders.PurchaseOrder)oReport.oUserParams.get_oProp("CurrentPurchaseOrder");
             if (oOrder == null) {
                 return;
             }
 
             string sValue = "";
             bool bUseValue = true;
-            string sDataField = oDynParam.sProp("DataField").ToLower();
+            string sDataField = oDynParam.get_sProp("DataField").ToLower();
             switch (sDataField) {
                 // Resets the running total before the positions are rendered. The position fields
                 // prices, discounts and the carrier variants add onto OrderCarrier, so this field
@@ -76,35 +76,35 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     bUseValue = false;
                     break;
                 case "cf_userdesc":
-                    sValue = dorrador.Sys.Main.User.gsGetUserDesc(oClientInfo, oOrder.oMember.sProp("UserName"));
+                    sValue = dorrador.Sys.Main.User.gsGetUserDesc(oClientInfo, oOrder.oMember.get_sProp("UserName"));
                     break;
                 case "cf_useremail":
-                    sValue = dorrador.Sys.Main.User.gsGetUserEMail(oClientInfo, oClientInfo.sAppName, oOrder.oMember.sProp("UserName"));
+                    sValue = dorrador.Sys.Main.User.gsGetUserEMail(oClientInfo, oClientInfo.sAppName, oOrder.oMember.get_sProp("UserName"));
                     break;
                 case "cf_userfax":
-                    sValue = dorrador.Sys.Main.User.gsGetUserFax(oClientInfo, oClientInfo.sAppName, oOrder.oMember.sProp("UserName"));
+                    sValue = dorrador.Sys.Main.User.gsGetUserFax(oClientInfo, oClientInfo.sAppName, oOrder.oMember.get_sProp("UserName"));
                     break;
                 case "cf_usertelephone":
-                    sValue = dorrador.Sys.Main.User.gsGetUserTelephone(oClientInfo, oClientInfo.sAppName, oOrder.oMember.sProp("UserName"));
+                    sValue = dorrador.Sys.Main.User.gsGetUserTelephone(oClientInfo, oClientInfo.sAppName, oOrder.oMember.get_sProp("UserName"));
                     break;
                 case "cf_usertitle":
-                    sValue = DataMethods.gsGetDBValue(oClientInfo, "UserAddrTitle", "tsUsers", "UserInitials=" + oOrder.oMember.sProp("UserName").gs2Sql());
+                    sValue = DataMethods.gsGetDBValue(oClientInfo, "UserAddrTitle", "tsUsers", "UserInitials=" + oOrder.oMember.get_sProp("UserName").gs2Sql());
                     break;
 
                 case "cf_addressline":
                     sValue = GeneralProperties.gsGetGeneralPropertyDefault(oClientInfo,
                                                                            "AddressLine", "",
-                                                                           oOrder.oMember.lProp("DivisionNr"));
+                                                                           oOrder.oMember.get_lProp("DivisionNr"));
                     break;
                 case "cf_addresslinef":
                     sValue = "<div style='border-bottom:1px solid black;text-align:center;font-size:0.8em;'>" +
-                             GeneralProperties.gsGetGeneralPropertyDefault(oClientInfo, "AddressLine", "", oOrder.oMember.lProp("DivisionNr")) +
+                             GeneralProperties.gsGetGeneralPropertyDefault(oClientInfo, "AddressLine", "", oOrder.oMember.get_lProp("DivisionNr")) +
                              "</div>";
                     break;
                 case "cf_divisioncity":
                     sValue = GeneralProperties.gsGetGeneralPropertyDefault(oClientInfo,
                                                                            "City", "",
-                                                                           oOrder.oMember.lProp("DivisionNr"));
+                                                                           oOrder.oMember.get_lProp("DivisionNr"));
                     break;
                 case "cf_paymentconditionsblock":
                     sValue = FrontendApp.AspPurchaseTools.PurchaseOrderInfo.gsGetPaymentText(oClientInfo, oOrder);
@@ -127,7 +127,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     break;
                 case "cf_addressblockinvoice":
                     {
-                        string sContact=oOrder.oMember.sProp("ContactName");
+                        string sContact=oOrder.oMember.get_sProp("ContactName");
                         if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOrderPrint_HideContactInInvoice", false)) {
                             oOrder.oMember.set_Prop("ContactName", "");
                         }
@@ -152,7 +152,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                             sValue = msGetAddressBlock(oClientInfo, oOrder.oMember, 2,
                                                       "<u>" +
                                                       Dictionary.gsTranslateUserLanguage(oClientInfo, sCaption,
-                                                                                         oOrder.oMember.sProp(
+                                                                                         oOrder.oMember.get_sProp(
                                                                                              "Language")) + "</u>", false);
                         }
                     }
@@ -165,7 +165,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                             sValue = msGetAddressBlock(oClientInfo, oOrder.oMember, 1,
                                                       "<u>" +
                                                       Dictionary.gsTranslateUserLanguage(oClientInfo, sCaption2,
-                                                                                         oOrder.oMember.sProp(
+                                                                                         oOrder.oMember.get_sProp(
                                                                                              "Language")) + "</u>", false);
                         }
                     }
@@ -179,7 +179,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         if (!mbCheckAddressesEqual(oClientInfo, oOrder.oMember, 1, 0)) {
                             sValue = msGetAddressBlock(oClientInfo, oOrder.oMember, 0,"<u>" +
                                                       Dictionary.gsTranslateUserLanguage(oClientInfo, sCaption,
-                                                                                         oOrder.oMember.sProp(
+                                                                                         oOrder.oMember.get_sProp(
                                                                                              "Language")) + "</u>", false);
                         }
                     }
@@ -190,7 +190,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         if (!mbCheckAddressesEqual(oClientInfo, oOrder.oMember, 2, 0)) {
                             sValue = msGetAddressBlock(oClientInfo, oOrder.oMember, 0,"<u>" +
                                                       Dictionary.gsTranslateUserLanguage(oClientInfo, sCaption,
-                                                                                         oOrder.oMember.sProp(
+                                                                                         oOrder.oMember.get_sProp(
                                                                                              "Language")) + "</u>" , false);
                         }
                     }
@@ -203,7 +203,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     break;
                 case "cf_shipmentconddesc":
                 {
-                    string sShipmentCond = oOrder.oMember.sProp("ShipmentCondition");
+                    string sShipmentCond = oOrder.oMember.get_sProp("ShipmentCondition");
                     if (sShipmentCond.bIsNotNullOrEmpty()) {
                         sValue = DataMethods.gsGetDBValue(oClientInfo, "ShipmentCondDesc", "tdShipmentConditions",
                                                           "ShipmentCondName=" + sShipmentCond.gs2Sql());
@@ -212,7 +212,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     break;
                 case "cf_deliveryconddesc":
                 {
-                    string sShipmentCond = oOrder.oMember.sProp("DeliveryCondition");
+                    string sShipmentCond = oOrder.oMember.get_sProp("DeliveryCondition");
                     if (sShipmentCond.bIsNotNullOrEmpty()) {
                         sValue = DataMethods.gsGetDBValue(oClientInfo, "DeliveryCondDesc", "tdDeliveryConditions",
                                                           "DeliveryCondName=" + sShipmentCond.gs2Sql());
@@ -226,7 +226,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     break;
                 case "cf_netweightsum":
                     mReadNetWeight(oClientInfo, oOrder);
-                    sValue = StringFunctions.Format(oOrder.oMember.cProp("NetWeightSum"), "#,##0.0###");
+                    sValue = StringFunctions.Format(oOrder.oMember.get_cProp("NetWeightSum"), "#,##0.0###");
                     break;
                 default:
                     bUseValue = false;
@@ -239,13 +239,13 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         }
 
         private void mGetPurchaseOrderPosField(ClientInfo oClientInfo, DynamicObject oDynParam) {
-            FrontendSystem.AspReports.SmartReport oReport=(FrontendSystem.AspReports.SmartReport)oDynParam.oProp("SmartReport");
-            BusinessTasks.Purchase.Orders.PurchaseOrder oOrder = (BusinessTasks.Purchase.Orders.PurchaseOrder)oReport.oUserParams.oProp("CurrentPurchaseOrder");
+            FrontendSystem.AspReports.SmartReport oReport=(FrontendSystem.AspReports.SmartReport)oDynParam.get_oProp("SmartReport");
+            BusinessTasks.Purchase.Orders.PurchaseOrder oOrder = (BusinessTasks.Purchase.Orders.PurchaseOrder)oReport.oUserParams.get_oProp("CurrentPurchaseOrder");
             if (oOrder == null) {
                 return;
             }
 
-            Recordset oRs = (Recordset)oDynParam.oProp("Recordset");
+            Recordset oRs = (Recordset)oDynParam.get_oProp("Recordset");
             if (oRs == null || oRs.EOF) {
                 return;
             }
@@ -260,8 +260,8 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             }
             string sValue = "";
             bool bUseValue = true;
-            string sLanguage = oOrder.oMember.sProp("Language");
-            string sDataField = oDynParam.sProp("DataField").ToLower();
+            string sLanguage = oOrder.oMember.get_sProp("Language");
+            string sDataField = oDynParam.get_sProp("DataField").ToLower();
             switch (sDataField) {
                 case "cf_variantstext":
                     // Sets a flag on the shared order member that is not reset afterwards, so it
@@ -270,8 +270,8 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     sValue = FrontendApp.AspPurchaseTools.PurchaseOrderInfo.gsGetVariantsText(oClientInfo, oOrder, oPos, true);
                     break;
                 case "cf_discountinfotext":
-                    if (oPos.oMember.cProp("Discount") != 0) {
-                        if (oPos.oMember.lProp("DiscountType") == 2) {
+                    if (oPos.oMember.get_cProp("Discount") != 0) {
+                        if (oPos.oMember.get_lProp("DiscountType") == 2) {
                             sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, "Aufschlag", sLanguage) + "(%)";
                         }
                         else {
@@ -283,7 +283,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     sValue = msPosTextAdd(oClientInfo, oOrder.oMember, oPos.oMember);
                     break;
                 case "cf_referenceprodtext":
-                    string sReference = oPos.oMember.sProp("PurchaseNumber");
+                    string sReference = oPos.oMember.get_sProp("PurchaseNumber");
                     if (sReference.bIsNotNullOrEmpty()) {
                         string sCaption = GeneralProperties.gsGetGeneralProperty(oClientInfo, "PurchasePrint_PurchaseNumberText");
                         if (sCaption.bIsNullOrEmpty()) {
@@ -297,9 +297,9 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                                                                                               oOrder, oPos, -1);
                     break;
                 case "cf_deliverydatetext":
-                    DateTime dtDeliveryDate=oPos.oMember.dtProp("DeliveryDate");
-                    if (dtDeliveryDate.gbDate()) {
-                        if (oPos.oMember.dtProp("DeliveryDate") != mdtGetOrderDate(oOrder.oMember)) {
+                    DateTime dtDeliveryDate=oPos.oMember.get_dtProp("DeliveryDate");
+                    if (DataTypeFunctions.gbDate((object)dtDeliveryDate)) {
+                        if (oPos.oMember.get_dtProp("DeliveryDate") != mdtGetOrderDate(oOrder.oMember)) {
                             sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, "Liefertermin", sLanguage) + ": " + dtDeliveryDate.ToShortDateString();
                         }
                     }
@@ -308,29 +308,29 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     // date shows nothing.
                     break;
                 case "cf_deliverydatepostext":
-                    DateTime dt1DeliveryDate=oPos.oMember.dtProp("DeliveryDate");
-                    if (dt1DeliveryDate.gbDate()) {
+                    DateTime dt1DeliveryDate=oPos.oMember.get_dtProp("DeliveryDate");
+                    if (DataTypeFunctions.gbDate((object)dt1DeliveryDate)) {
                         // Unlike cf_deliverydatetext, this compares against the order's own
                         // DeliveryDate, so a position due on the header's delivery date prints
                         // nothing.
-                        if (oPos.oMember.dtProp("DeliveryDate") != oOrder.oMember.dtProp("DeliveryDate")) {
+                        if (oPos.oMember.get_dtProp("DeliveryDate") != oOrder.oMember.get_dtProp("DeliveryDate")) {
                             sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, "Liefertermin", sLanguage) + ": " + dt1DeliveryDate.ToShortDateString();
                         }
                     }
                     break;
                 case "cf_deliveryweek":
-                    DateTime dt2DeliveryDate=oPos.oMember.dtProp("DeliveryDate");
-                    if (dt2DeliveryDate.gbDate()) {
-                        sValue = dt2DeliveryDate.gsDateToWeek(4);
+                    DateTime dt2DeliveryDate=oPos.oMember.get_dtProp("DeliveryDate");
+                    if (DataTypeFunctions.gbDate((object)dt2DeliveryDate)) {
+                        sValue = DataTypeFunctions.gsDateToWeek(dt2DeliveryDate, 4);
                     }
                     break;
                 case "cf_deliveryweekauto":
-                    DateTime dtDeliveryDate3=oPos.oMember.dtProp("DeliveryDate");
-                    if (dtDeliveryDate3.gbDate()) {
+                    DateTime dtDeliveryDate3=oPos.oMember.get_dtProp("DeliveryDate");
+                    if (DataTypeFunctions.gbDate((object)dtDeliveryDate3)) {
                         // The order's ShowDeliveryWeek flag chooses between week format and short
                         // date; it defaults to false.
-                        if (oOrder.oMember.bProp("ShowDeliveryWeek", false)) {
-                            sValue = dtDeliveryDate3.gsDateToWeek(4);
+                        if (oOrder.oMember.get_bProp("ShowDeliveryWeek", false)) {
+                            sValue = DataTypeFunctions.gsDateToWeek(dtDeliveryDate3, 4);
                         }
                         else {
                             sValue = dtDeliveryDate3.ToShortDateString();
@@ -344,7 +344,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     sValue = DataTypeFunctions.gsCStr(DataMethods.gcGetDBValue(oClientInfo, "TaxRate",
                                                                                "tdTaxKeys",
                                                                                "TaxKey=" + 
-                                                                               oPos.oMember.lProp("TaxKey")));
+                                                                               oPos.oMember.get_lProp("TaxKey")));
                     break;
                 case "cf_state1":
                 case "cf_state2":
@@ -354,35 +354,35 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                 case "prices":
                     bUseValue = false;
                     //Nur Positionen ohne weitere Sub-Positionen berücksichtigen! Daher PosType 3 und 4 ausgenommen!
-                    int lPosType = oPos.oMember.lProp("PosType");
+                    int lPosType = oPos.oMember.get_lProp("PosType");
                     if (lPosType == 1 || lPosType == 2) {
-                        oReport.oUserParams.set_Prop("OrderCarrier", oReport.oUserParams.cProp("OrderCarrier") + oPos.oMember.cProp("PriceS"));
-                        oReport.oUserParams.set_Prop("OrderCarrierText", oReport.oUserParams.cProp("OrderCarrier").gsFormatNumber(2) + " " + oOrder.oMember.sProp("CurrUnit"));
+                        oReport.oUserParams.set_Prop("OrderCarrier", oReport.oUserParams.get_cProp("OrderCarrier") + oPos.oMember.get_cProp("PriceS"));
+                        oReport.oUserParams.set_Prop("OrderCarrierText", oReport.oUserParams.get_cProp("OrderCarrier").gsFormatNumber(2) + " " + oOrder.oMember.get_sProp("CurrUnit"));
                     }
                     break;
                 case "discounts":
                     bUseValue = false;
                     //Nur Positionen ohne weitere Sub-Positionen berücksichtigen! Daher PosType 3 und 4 ausgenommen!
-                    switch (oPos.oMember.lProp("PosType")) {
+                    switch (oPos.oMember.get_lProp("PosType")) {
                         case 1:
                         case 2:
                         case 5:
-                            oReport.oUserParams.set_Prop("OrderCarrier", oReport.oUserParams.cProp("OrderCarrier") + oPos.oMember.cProp("DiscountS"));
-                            oReport.oUserParams.set_Prop("OrderCarrierText", oReport.oUserParams.cProp("OrderCarrier").gsFormatNumber(2) + " " + oOrder.oMember.sProp("CurrUnit"));
+                            oReport.oUserParams.set_Prop("OrderCarrier", oReport.oUserParams.get_cProp("OrderCarrier") + oPos.oMember.get_cProp("DiscountS"));
+                            oReport.oUserParams.set_Prop("OrderCarrierText", oReport.oUserParams.get_cProp("OrderCarrier").gsFormatNumber(2) + " " + oOrder.oMember.get_sProp("CurrUnit"));
                             break;
                     }
                     break;
                 case "cf_pricesdiscounts":
                     //Nur Sub-Positionen
-                    switch (oPos.oMember.lProp("PosType")) {
+                    switch (oPos.oMember.get_lProp("PosType")) {
                         case 1:    // pos
                         case 2:    // total
                         case 3:    // service
-                            sValue = oClientInfo.gsCurrFormat(oPos.oMember.cProp("PriceS") + oPos.oMember.cProp("DiscountS"), oOrder.oMember.sProp("CurrUnit"));
+                            sValue = Currencies.gsCurrFormat(oClientInfo, oPos.oMember.get_cProp("PriceS") + oPos.oMember.get_cProp("DiscountS"), oOrder.oMember.get_sProp("CurrUnit"));
                             break;
                         case 5:    // discount
                         case 8:    // handling
-                            sValue = oClientInfo.gsCurrFormat(oPos.oMember.cProp("DiscountS"), oOrder.oMember.sProp("CurrUnit"));
+                            sValue = Currencies.gsCurrFormat(oClientInfo, oPos.oMember.get_cProp("DiscountS"), oOrder.oMember.get_sProp("CurrUnit"));
                             break;
                     }
                     break;
@@ -392,35 +392,35 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     // Worked example: a PosType 1 row with PriceS 100 and DiscountS -10 adds 90 to
                     // OrderCarrier and prints 90; a PosType 5 row adds only its DiscountS; any
                     // other type adds 0 and prints a formatted zero.
-                    switch (oPos.oMember.lProp("PosType")) {
+                    switch (oPos.oMember.get_lProp("PosType")) {
                         case 1:    // pos
                         case 2:    // total
                         case 3:    // service
-                            dPricePlusDiscount = oPos.oMember.cProp("PriceS") + oPos.oMember.cProp("DiscountS");
+                            dPricePlusDiscount = oPos.oMember.get_cProp("PriceS") + oPos.oMember.get_cProp("DiscountS");
                             break;
                         case 5:    // discount
                         case 8:    // handling
-                            dPricePlusDiscount = oPos.oMember.cProp("DiscountS");
+                            dPricePlusDiscount = oPos.oMember.get_cProp("DiscountS");
                             break;
                         default:
                             dPricePlusDiscount = 0;
                             break;
                     }
-                    oReport.oUserParams.set_Prop("OrderCarrier", oReport.oUserParams.cProp("OrderCarrier") + dPricePlusDiscount);
-                    oReport.oUserParams.set_Prop("OrderCarrierText", oReport.oUserParams.cProp("OrderCarrier").gsFormatNumber(2) + " " + oOrder.oMember.sProp("CurrUnit"));
-                    sValue = oClientInfo.gsCurrFormat(dPricePlusDiscount, oOrder.oMember.sProp("CurrUnit"));
+                    oReport.oUserParams.set_Prop("OrderCarrier", oReport.oUserParams.get_cProp("OrderCarrier") + dPricePlusDiscount);
+                    oReport.oUserParams.set_Prop("OrderCarrierText", oReport.oUserParams.get_cProp("OrderCarrier").gsFormatNumber(2) + " " + oOrder.oMember.get_sProp("CurrUnit"));
+                    sValue = Currencies.gsCurrFormat(oClientInfo, dPricePlusDiscount, oOrder.oMember.get_sProp("CurrUnit"));
                     break;
                 case "cf_posunittextadd":
-                    if (oPos.oMember.sProp("Unit") != oPos.oMember.sProp("BaseUnit")) {
+                    if (oPos.oMember.get_sProp("Unit") != oPos.oMember.get_sProp("BaseUnit")) {
                         sValue = Dictionary.gsTranslateUserLanguageCache(oClientInfo, "1 $1 enthält $2 $3", sLanguage);
-                        sValue = sValue.Replace("$1", Dictionary.gsTranslateUserLanguageCache(oClientInfo, oPos.oMember.sProp("Unit"), sLanguage));
-                        sValue = sValue.Replace("$2", oPos.oMember.sProp("UnitConversion"));
-                        sValue = sValue.Replace("$3", Dictionary.gsTranslateUserLanguageCache(oClientInfo, oPos.oMember.sProp("BaseUnit"), sLanguage));
+                        sValue = sValue.Replace("$1", Dictionary.gsTranslateUserLanguageCache(oClientInfo, oPos.oMember.get_sProp("Unit"), sLanguage));
+                        sValue = sValue.Replace("$2", oPos.oMember.get_sProp("UnitConversion"));
+                        sValue = sValue.Replace("$3", Dictionary.gsTranslateUserLanguageCache(oClientInfo, oPos.oMember.get_sProp("BaseUnit"), sLanguage));
                     }
                     else sValue = string.Empty;
                     break;
                 case "cf_pricesdiscountssum":
-                    sValue = oClientInfo.gsCurrFormat(oPos.oMember.cProp("PriceS") + oPos.oMember.cProp("DiscountS"), oOrder.oMember.sProp("CurrUnit"));
+                    sValue = Currencies.gsCurrFormat(oClientInfo, oPos.oMember.get_cProp("PriceS") + oPos.oMember.get_cProp("DiscountS"), oOrder.oMember.get_sProp("CurrUnit"));
                     break;
                 case "cf_pricesdiscountssumcarrier":
                     //Nur Sub-Positionen
@@ -428,31 +428,31 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     // Same accumulation as cf_pricesdiscountscarrier, but the printed value is
                     // always PriceS plus DiscountS, even for PosType 5 and 8 and for types that
                     // added 0 to the total.
-                    switch (oPos.oMember.lProp("PosType")) {
+                    switch (oPos.oMember.get_lProp("PosType")) {
                         case 1:    // pos
                         case 2:    // total
                         case 3:    // service
-                            dPricePlusDiscount1 = oPos.oMember.cProp("PriceS") + oPos.oMember.cProp("DiscountS");
+                            dPricePlusDiscount1 = oPos.oMember.get_cProp("PriceS") + oPos.oMember.get_cProp("DiscountS");
                             break;
                         case 5:    // discount
                         case 8:    // handling
-                            dPricePlusDiscount1 = oPos.oMember.cProp("DiscountS");
+                            dPricePlusDiscount1 = oPos.oMember.get_cProp("DiscountS");
                             break;
                         default:
                             dPricePlusDiscount1 = 0;
                             break;
                     }
-                    oReport.oUserParams.set_Prop("OrderCarrier", oReport.oUserParams.cProp("OrderCarrier") + dPricePlusDiscount1);
-                    oReport.oUserParams.set_Prop("OrderCarrierText", oReport.oUserParams.cProp("OrderCarrier").gsFormatNumber(2) + " " + oOrder.oMember.sProp("CurrUnit"));
-                    sValue = oClientInfo.gsCurrFormat(oPos.oMember.cProp("PriceS") + oPos.oMember.cProp("DiscountS"), oOrder.oMember.sProp("CurrUnit"));
+                    oReport.oUserParams.set_Prop("OrderCarrier", oReport.oUserParams.get_cProp("OrderCarrier") + dPricePlusDiscount1);
+                    oReport.oUserParams.set_Prop("OrderCarrierText", oReport.oUserParams.get_cProp("OrderCarrier").gsFormatNumber(2) + " " + oOrder.oMember.get_sProp("CurrUnit"));
+                    sValue = Currencies.gsCurrFormat(oClientInfo, oPos.oMember.get_cProp("PriceS") + oPos.oMember.get_cProp("DiscountS"), oOrder.oMember.get_sProp("CurrUnit"));
                     break;
                 case "cf_netweight":
                     mReadNetWeight(oClientInfo, oOrder);
-                    sValue = StringFunctions.Format(oPos.oMember.cProp("NetWeight"), "#,##0.0###");
+                    sValue = StringFunctions.Format(oPos.oMember.get_cProp("NetWeight"), "#,##0.0###");
                     break;
                 case "cf_netweights":
                     mReadNetWeight(oClientInfo, oOrder);
-                    sValue = StringFunctions.Format(oPos.oMember.cProp("NetWeightS"), "#,##0.0###");
+                    sValue = StringFunctions.Format(oPos.oMember.get_cProp("NetWeightS"), "#,##0.0###");
                     break;
                 default:
                     bUseValue = false;
@@ -463,20 +463,20 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         }
 
         private void mGetPurchaseOrderTaxField(ClientInfo oClientInfo, DynamicObject oDynParam) {
-            FrontendSystem.AspReports.SmartReport oReport=(FrontendSystem.AspReports.SmartReport)oDynParam.oProp("SmartReport");
-            BusinessTasks.Purchase.Orders.PurchaseOrder oOrder = (BusinessTasks.Purchase.Orders.PurchaseOrder)oReport.oUserParams.oProp("CurrentPurchaseOrder");
+            FrontendSystem.AspReports.SmartReport oReport=(FrontendSystem.AspReports.SmartReport)oDynParam.get_oProp("SmartReport");
+            BusinessTasks.Purchase.Orders.PurchaseOrder oOrder = (BusinessTasks.Purchase.Orders.PurchaseOrder)oReport.oUserParams.get_oProp("CurrentPurchaseOrder");
             if (oOrder == null) {
                 return;
             }
 
             string sValue = "";
             bool bUseValue = true;
-            Recordset oRs = (Recordset)oDynParam.oProp("Recordset");
+            Recordset oRs = (Recordset)oDynParam.get_oProp("Recordset");
             if (oRs == null || oRs.EOF) { 
                 return;
             }
 
-            string sDataField = oDynParam.sProp("DataField").ToLower();
+            string sDataField = oDynParam.get_sProp("DataField").ToLower();
             switch (sDataField) {
                 case "cf_taxinfotext":
                     int lTaxKey = oRs["TaxKey"].lValue;
@@ -484,14 +484,14 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     // general tax text, and the taxrate field prints 0 for it.
                     if (Tax.glGetTaxCalculation(oClientInfo, lTaxKey) == 2) {
                         sValue = Dictionary.gsTranslateUserLanguage(
-                            oClientInfo, Tax.gsGetTaxGroupDesc(oClientInfo, lTaxKey), oOrder.oMember.sProp("Language"));
+                            oClientInfo, Tax.gsGetTaxGroupDesc(oClientInfo, lTaxKey), oOrder.oMember.get_sProp("Language"));
                     }
                     else {
                         // PriceType 0 is treated as net prices.
-                        bool bNetPrice = (oOrder.oMember.lProp("PriceType") == 0);
+                        bool bNetPrice = (oOrder.oMember.get_lProp("PriceType") == 0);
                         sValue = 
                             FrontendApp.AspSalesTools.SalesOrderInfo.gsGetTaxInfoText(oClientInfo, bNetPrice, 
-                            oOrder.oMember.sProp("Language"));
+                            oOrder.oMember.get_sProp("Language"));
                     }
                     break;
                 case "taxrate":
@@ -521,7 +521,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             // The contact line is hidden for every address type when this property is set.
             bool bHideContact = GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOrderPrint_HideContactInAllOrderTypes", false);
             string sAddrLine = GeneralProperties.gsGetGeneralPropertyDefault(oClientInfo, 
-                "AddressLine", "", oDynOrderMember.lProp("DivisionNr"));
+                "AddressLine", "", oDynOrderMember.get_lProp("DivisionNr"));
 			if (sHeader.bIsNotNullOrEmpty()) {
                 sReturn = sReturn + "<div><em>" + sHeader + "</em></div>";
             }
@@ -535,84 +535,84 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             switch (lType) {
                 case 0:
                     sReturn = sReturn + "<div>" + msBlockAddressTitle(oClientInfo, oDynOrderMember, lType) +
-                              oDynOrderMember.sProp("Name1") + "</div>";
-                    if (oDynOrderMember.sProp("Name2").bIsNotNullOrEmpty()) {
-                        sReturn = sReturn + "<div>" + oDynOrderMember.sProp("Name2") + "</div>";
+                              oDynOrderMember.get_sProp("Name1") + "</div>";
+                    if (oDynOrderMember.get_sProp("Name2").bIsNotNullOrEmpty()) {
+                        sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("Name2") + "</div>";
                     }
-                    if (!bHideContact && oDynOrderMember.sProp("ContactName").bIsNotNullOrEmpty()) {
-                        sReturn = sReturn + "<div>" + oDynOrderMember.sProp("ContactName") + "</div>";
+                    if (!bHideContact && oDynOrderMember.get_sProp("ContactName").bIsNotNullOrEmpty()) {
+                        sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("ContactName") + "</div>";
                     }
-                    sReturn = sReturn + "<div>" + oDynOrderMember.sProp("Street") + "</div>";
-                    if (oDynOrderMember.sProp("Street2").bIsNotNullOrEmpty()) {
-                        sReturn = sReturn + "<div>" + oDynOrderMember.sProp("Street2") + "</div>";
+                    sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("Street") + "</div>";
+                    if (oDynOrderMember.get_sProp("Street2").bIsNotNullOrEmpty()) {
+                        sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("Street2") + "</div>";
                     }
                     // Without a postal code the city stands alone rather than after a leading
                     // non-breaking space.
-                    if (oDynOrderMember.sProp("PostalCode").bIsNotNullOrEmpty()) {
-                        sReturn = sReturn + "<div>" + oDynOrderMember.sProp("PostalCode") + 
-                                  "&nbsp;" + oDynOrderMember.sProp("City") + "</div>";
+                    if (oDynOrderMember.get_sProp("PostalCode").bIsNotNullOrEmpty()) {
+                        sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("PostalCode") + 
+                                  "&nbsp;" + oDynOrderMember.get_sProp("City") + "</div>";
                     }
                     else {
-                        sReturn = sReturn + "<div>" + oDynOrderMember.sProp("City") + "</div>";
+                        sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("City") + "</div>";
                     }
-                    sCountryPostal = msGetCountryPostal(oClientInfo, oDynOrderMember.sProp("Country"), oDynOrderMember.lProp("DivisionNr"));
+                    sCountryPostal = msGetCountryPostal(oClientInfo, oDynOrderMember.get_sProp("Country"), oDynOrderMember.get_lProp("DivisionNr"));
                     if (sCountryPostal.bIsNotNullOrEmpty()) {
                         sReturn = sReturn + "<div>" + sCountryPostal + "</div>";
                     }
                     break;
                 case 1:
-                    if (oDynOrderMember.sProp("SAName1").bIsNotNullOrEmpty() || 
-                        oDynOrderMember.sProp("SAName2").bIsNotNullOrEmpty() ||
-                        oDynOrderMember.sProp("SAStreet").bIsNotNullOrEmpty()) {
+                    if (oDynOrderMember.get_sProp("SAName1").bIsNotNullOrEmpty() || 
+                        oDynOrderMember.get_sProp("SAName2").bIsNotNullOrEmpty() ||
+                        oDynOrderMember.get_sProp("SAStreet").bIsNotNullOrEmpty()) {
                         sReturn = sReturn + "<div>" + msBlockAddressTitle(oClientInfo, oDynOrderMember, lType) +
-                                  oDynOrderMember.sProp("SAName1") + "</div>";
-                        if (oDynOrderMember.sProp("SAName2").bIsNotNullOrEmpty()) {
-                            sReturn = sReturn + "<div>" + oDynOrderMember.sProp("SAName2") + "</div>";
+                                  oDynOrderMember.get_sProp("SAName1") + "</div>";
+                        if (oDynOrderMember.get_sProp("SAName2").bIsNotNullOrEmpty()) {
+                            sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("SAName2") + "</div>";
                         }
-                        if (!bHideContact && oDynOrderMember.sProp("SAContactName").bIsNotNullOrEmpty()) {
-                            sReturn = sReturn + "<div>" + oDynOrderMember.sProp("SAContactName") + "</div>";
+                        if (!bHideContact && oDynOrderMember.get_sProp("SAContactName").bIsNotNullOrEmpty()) {
+                            sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("SAContactName") + "</div>";
                         }
-                        sReturn = sReturn + "<div>" + oDynOrderMember.sProp("SAStreet") + "</div>";
-                        if (oDynOrderMember.sProp("SAStreet2").bIsNotNullOrEmpty()) {
-                            sReturn = sReturn + "<div>" + oDynOrderMember.sProp("SAStreet2") + "</div>";
+                        sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("SAStreet") + "</div>";
+                        if (oDynOrderMember.get_sProp("SAStreet2").bIsNotNullOrEmpty()) {
+                            sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("SAStreet2") + "</div>";
                         }
-                        if (oDynOrderMember.sProp("SAPostalCode").bIsNotNullOrEmpty()) {
-                            sReturn = sReturn + "<div>" + oDynOrderMember.sProp("SAPostalCode") + 
-                                      "&nbsp;" + oDynOrderMember.sProp("SACity") + "</div>";
+                        if (oDynOrderMember.get_sProp("SAPostalCode").bIsNotNullOrEmpty()) {
+                            sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("SAPostalCode") + 
+                                      "&nbsp;" + oDynOrderMember.get_sProp("SACity") + "</div>";
                         }
                         else {
-                            sReturn = sReturn + "<div>" + oDynOrderMember.sProp("SACity") + "</div>";
+                            sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("SACity") + "</div>";
                         }
-                        sCountryPostal = msGetCountryPostal(oClientInfo, oDynOrderMember.sProp("SACountry"), oDynOrderMember.lProp("DivisionNr"));
+                        sCountryPostal = msGetCountryPostal(oClientInfo, oDynOrderMember.get_sProp("SACountry"), oDynOrderMember.get_lProp("DivisionNr"));
                         if (sCountryPostal.bIsNotNullOrEmpty()) {
                             sReturn = sReturn + "<div>" + sCountryPostal + "</div>";
                         }
                     }
                     break;
                 case 2:
-                    if (oDynOrderMember.sProp("PAName1").bIsNotNullOrEmpty() || 
-                        oDynOrderMember.sProp("PAName2").bIsNotNullOrEmpty() ||
-                        oDynOrderMember.sProp("PAStreet").bIsNotNullOrEmpty()) {
+                    if (oDynOrderMember.get_sProp("PAName1").bIsNotNullOrEmpty() || 
+                        oDynOrderMember.get_sProp("PAName2").bIsNotNullOrEmpty() ||
+                        oDynOrderMember.get_sProp("PAStreet").bIsNotNullOrEmpty()) {
                         sReturn = sReturn + "<div>" + msBlockAddressTitle(oClientInfo, oDynOrderMember, lType) +
-                                  oDynOrderMember.sProp("PAName1") + "</div>";
-                        if (oDynOrderMember.sProp("PAName2").bIsNotNullOrEmpty()) {
-                            sReturn = sReturn + "<div>" + oDynOrderMember.sProp("PAName2") + "</div>";
+                                  oDynOrderMember.get_sProp("PAName1") + "</div>";
+                        if (oDynOrderMember.get_sProp("PAName2").bIsNotNullOrEmpty()) {
+                            sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("PAName2") + "</div>";
                         }
-                        if (!bHideContact && oDynOrderMember.sProp("PAContactName").bIsNotNullOrEmpty()) {
-                            sReturn = sReturn + "<div>" + oDynOrderMember.sProp("PAContactName") + "</div>";
+                        if (!bHideContact && oDynOrderMember.get_sProp("PAContactName").bIsNotNullOrEmpty()) {
+                            sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("PAContactName") + "</div>";
                         }
-                        sReturn = sReturn + "<div>" + oDynOrderMember.sProp("PAStreet") + "</div>";
-                        if (oDynOrderMember.sProp("PAStreet2").bIsNotNullOrEmpty()) {
-                            sReturn = sReturn + "<div>" + oDynOrderMember.sProp("PAStreet2") + "</div>";
+                        sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("PAStreet") + "</div>";
+                        if (oDynOrderMember.get_sProp("PAStreet2").bIsNotNullOrEmpty()) {
+                            sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("PAStreet2") + "</div>";
                         }
-                        if (oDynOrderMember.sProp("PAPostalCode").bIsNotNullOrEmpty()) {
-                            sReturn = sReturn + "<div>" + oDynOrderMember.sProp("PAPostalCode") + 
-                                      "&nbsp;" + oDynOrderMember.sProp("PACity") + "</div>";
+                        if (oDynOrderMember.get_sProp("PAPostalCode").bIsNotNullOrEmpty()) {
+                            sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("PAPostalCode") + 
+                                      "&nbsp;" + oDynOrderMember.get_sProp("PACity") + "</div>";
                         }
                         else {
-                            sReturn = sReturn + "<div>" + oDynOrderMember.sProp("PACity") + "</div>";
+                            sReturn = sReturn + "<div>" + oDynOrderMember.get_sProp("PACity") + "</div>";
                         }
-                        sCountryPostal = msGetCountryPostal(oClientInfo, oDynOrderMember.sProp("PACountry"), oDynOrderMember.lProp("DivisionNr"));
+                        sCountryPostal = msGetCountryPostal(oClientInfo, oDynOrderMember.get_sProp("PACountry"), oDynOrderMember.get_lProp("DivisionNr"));
                         if (sCountryPostal.bIsNotNullOrEmpty()) {
                             sReturn = sReturn + "<div>" + sCountryPostal + "</div>";
                         }
@@ -648,13 +648,13 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             int lAddressID = 0;
             switch (lType) {
                 case 0:
-                    lAddressID = oDynOrderMember.lProp("AddressID");
+                    lAddressID = oDynOrderMember.get_lProp("AddressID");
                     break;
                 case 1:
-                    lAddressID = oDynOrderMember.lProp("DeliveryAddressID");
+                    lAddressID = oDynOrderMember.get_lProp("DeliveryAddressID");
                     break;
                 case 2:
-                    lAddressID = oDynOrderMember.lProp("PaymentAddressID");
+                    lAddressID = oDynOrderMember.get_lProp("PaymentAddressID");
                     break;
             }
             if (lAddressID == 0) {
@@ -664,7 +664,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             if(sAddrTitle.bIsNullOrEmpty()) {
                 return "";
             }
-            sAddrTitle = Dictionary.gsTranslateUserLanguage(oClientInfo, sAddrTitle, oDynOrderMember.sProp("Language"));
+            sAddrTitle = Dictionary.gsTranslateUserLanguage(oClientInfo, sAddrTitle, oDynOrderMember.get_sProp("Language"));
             sAddrTitle = sAddrTitle + " ";
             return sAddrTitle; 
         }
@@ -677,16 +677,16 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             switch (lType) {
                 case 0:
                     return 
-                        (oDynOrderMember.sProp("Name1").bIsNullOrEmpty() &&
-                         oDynOrderMember.sProp("Name2").bIsNullOrEmpty());
+                        (oDynOrderMember.get_sProp("Name1").bIsNullOrEmpty() &&
+                         oDynOrderMember.get_sProp("Name2").bIsNullOrEmpty());
                 case 1:
                     return 
-                        (oDynOrderMember.sProp("SAName1").bIsNullOrEmpty() &&
-                         oDynOrderMember.sProp("SAName2").bIsNullOrEmpty());
+                        (oDynOrderMember.get_sProp("SAName1").bIsNullOrEmpty() &&
+                         oDynOrderMember.get_sProp("SAName2").bIsNullOrEmpty());
                 case 2:
                     return 
-                        (oDynOrderMember.sProp("PAName1").bIsNullOrEmpty() &&
-                         oDynOrderMember.sProp("PAName2").bIsNullOrEmpty());
+                        (oDynOrderMember.get_sProp("PAName1").bIsNullOrEmpty() &&
+                         oDynOrderMember.get_sProp("PAName2").bIsNullOrEmpty());
                 default:
                     return true;
             }
@@ -705,25 +705,25 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 
             switch (lType1) {
                 case 1:
-                    sName1_1 = oDynOrderMember.sProp("SAName1");
-                    sName1_2 = oDynOrderMember.sProp("SAName2");
-                    sStreet1_1 = oDynOrderMember.sProp("SAStreet");
-                    sStreet1_2 = oDynOrderMember.sProp("SAStreet2");
-                    sCity1 = oDynOrderMember.sProp("SACity");
+                    sName1_1 = oDynOrderMember.get_sProp("SAName1");
+                    sName1_2 = oDynOrderMember.get_sProp("SAName2");
+                    sStreet1_1 = oDynOrderMember.get_sProp("SAStreet");
+                    sStreet1_2 = oDynOrderMember.get_sProp("SAStreet2");
+                    sCity1 = oDynOrderMember.get_sProp("SACity");
                     break;
                 case 2:
-                    sName1_1 = oDynOrderMember.sProp("PAName1");
-                    sName1_2 = oDynOrderMember.sProp("PAName2");
-                    sStreet1_1 = oDynOrderMember.sProp("PAStreet");
-                    sStreet1_2 = oDynOrderMember.sProp("PAStreet2");
-                    sCity1 = oDynOrderMember.sProp("PACity");
+                    sName1_1 = oDynOrderMember.get_sProp("PAName1");
+                    sName1_2 = oDynOrderMember.get_sProp("PAName2");
+                    sStreet1_1 = oDynOrderMember.get_sProp("PAStreet");
+                    sStreet1_2 = oDynOrderMember.get_sProp("PAStreet2");
+                    sCity1 = oDynOrderMember.get_sProp("PACity");
                     break;
                 default:
-                    sName1_1 = oDynOrderMember.sProp("Name1");
-                    sName1_2 = oDynOrderMember.sProp("Name2");
-                    sStreet1_1 = oDynOrderMember.sProp("Street");
-                    sStreet1_2 = oDynOrderMember.sProp("Street2");
-                    sCity1 = oDynOrderMember.sProp("City");
+                    sName1_1 = oDynOrderMember.get_sProp("Name1");
+                    sName1_2 = oDynOrderMember.get_sProp("Name2");
+                    sStreet1_1 = oDynOrderMember.get_sProp("Street");
+                    sStreet1_2 = oDynOrderMember.get_sProp("Street2");
+                    sCity1 = oDynOrderMember.get_sProp("City");
                     break;
             }
 
@@ -735,25 +735,25 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 
             switch (lType2) {
                 case 1:
-                    sName2_1 = oDynOrderMember.sProp("SAName1");
-                    sName2_2 = oDynOrderMember.sProp("SAName2");
-                    sStreet2_1 = oDynOrderMember.sProp("SAStreet");
-                    sStreet2_2 = oDynOrderMember.sProp("SAStreet2");
-                    sCity2 = oDynOrderMember.sProp("SACity");
+                    sName2_1 = oDynOrderMember.get_sProp("SAName1");
+                    sName2_2 = oDynOrderMember.get_sProp("SAName2");
+                    sStreet2_1 = oDynOrderMember.get_sProp("SAStreet");
+                    sStreet2_2 = oDynOrderMember.get_sProp("SAStreet2");
+                    sCity2 = oDynOrderMember.get_sProp("SACity");
                     break;
                 case 2:
-                    sName2_1 = oDynOrderMember.sProp("PAName1");
-                    sName2_2 = oDynOrderMember.sProp("PAName2");
-                    sStreet2_1 = oDynOrderMember.sProp("PAStreet");
-                    sStreet2_2 = oDynOrderMember.sProp("PAStreet2");
-                    sCity2 = oDynOrderMember.sProp("PACity");
+                    sName2_1 = oDynOrderMember.get_sProp("PAName1");
+                    sName2_2 = oDynOrderMember.get_sProp("PAName2");
+                    sStreet2_1 = oDynOrderMember.get_sProp("PAStreet");
+                    sStreet2_2 = oDynOrderMember.get_sProp("PAStreet2");
+                    sCity2 = oDynOrderMember.get_sProp("PACity");
                     break;
                 default:
-                    sName2_1 = oDynOrderMember.sProp("Name1");
-                    sName2_2 = oDynOrderMember.sProp("Name2");
-                    sStreet2_1 = oDynOrderMember.sProp("Street");
-                    sStreet2_2 = oDynOrderMember.sProp("Street2");
-                    sCity2 = oDynOrderMember.sProp("City");
+                    sName2_1 = oDynOrderMember.get_sProp("Name1");
+                    sName2_2 = oDynOrderMember.get_sProp("Name2");
+                    sStreet2_1 = oDynOrderMember.get_sProp("Street");
+                    sStreet2_2 = oDynOrderMember.get_sProp("Street2");
+                    sCity2 = oDynOrderMember.get_sProp("City");
                     break;
             }
             return
@@ -765,24 +765,24 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         }
 
         private string msPosTextAdd(ClientInfo oClientInfo, DynamicObject oDynOrderMember, DynamicObject oDynPosMember) {
-            string sLanguage = oDynOrderMember.sProp("Language");
+            string sLanguage = oDynOrderMember.get_sProp("Language");
             string sPricePer="";
-			decimal cPriceUnit = oDynPosMember.cProp("PriceUnit");
+			decimal cPriceUnit = oDynPosMember.get_cProp("PriceUnit");
 			// A price unit of 0, below 0 or exactly 1 adds no "price refers to" line.
 			if (cPriceUnit > 0 && cPriceUnit != 1) {
 				string sText = Dictionary.gsTranslateUserLanguage(oClientInfo, "Der Einzelpreis bezieht sich auf $1 $2", sLanguage);
 				sText = StringFunctions.Replace(sText, "$1", DataTypeFunctions.gsCStr(cPriceUnit), true);
 				sPricePer = "<nobr>" + StringFunctions.Replace(
 					sText, "$2", 
-					Dictionary.gsTranslateUserLanguage(oClientInfo, oDynPosMember.sProp("Unit"), sLanguage), true) + "</nobr>";
+					Dictionary.gsTranslateUserLanguage(oClientInfo, oDynPosMember.get_sProp("Unit"), sLanguage), true) + "</nobr>";
 			}
-            cPriceUnit = oDynPosMember.cProp("PriceBasePrice");
+            cPriceUnit = oDynPosMember.get_cProp("PriceBasePrice");
 			if (cPriceUnit != 0) {
 				// Both lines are joined with a break only when the first one exists.
 				if (sPricePer.bIsNotNullOrEmpty()) {
 					sPricePer = sPricePer + "<br>";
 				}
-				int lDecimals = oDynPosMember.lProp("PriceDecimals");
+				int lDecimals = oDynPosMember.get_lProp("PriceDecimals");
 				// Negative decimal counts fall back to 2 places.
 				if (lDecimals<0) {
 					lDecimals = 2;
@@ -790,18 +790,18 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 				string sText = Dictionary.gsTranslateUserLanguage(oClientInfo, "Der Einzelpreis je $3 entspricht $1 $2", sLanguage);
 				sText = StringFunctions.Replace(sText, "$1", cPriceUnit.gsFormatNumber(lDecimals), true);
 				sText = StringFunctions.Replace(sText, "$2",
-					DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit="+oDynOrderMember.sProp("CurrUnit").gs2Sql()), true);
+					DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit="+oDynOrderMember.get_sProp("CurrUnit").gs2Sql()), true);
 				sPricePer = sPricePer + "<nobr>" + StringFunctions.Replace(sText, "$3", 
-					Dictionary.gsTranslateUserLanguage(oClientInfo, oDynPosMember.sProp("PriceBaseUnit"), sLanguage), true) + "</nobr>";
+					Dictionary.gsTranslateUserLanguage(oClientInfo, oDynPosMember.get_sProp("PriceBaseUnit"), sLanguage), true) + "</nobr>";
 			}
 
 			return sPricePer;
         }
 
         private DateTime mdtGetOrderDate(DynamicObject oDynOrder) {
-            DateTime dtOrderDate=oDynOrder.dtProp("OrderDate");
-            if (!dtOrderDate.gbDate()) {
-                dtOrderDate = oDynOrder.dtProp("BookingDate");
+            DateTime dtOrderDate=oDynOrder.get_dtProp("OrderDate");
+            if (!DataTypeFunctions.gbDate((object)dtOrderDate)) {
+                dtOrderDate = oDynOrder.get_dtProp("BookingDate");
             }
             return dtOrderDate;    
         }
@@ -810,7 +810,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             BusinessTasks.Purchase.Orders.PurchaseOrder oOrder, BusinessTasks.Purchase.Orders.PurchaseOrderPos oPos,
             string sDataField) {
             string sValue="";
-            int lMainPosID=oPos.oMember.lProp("MainPosID");
+            int lMainPosID=oPos.oMember.get_lProp("MainPosID");
             // Positions without a main position show an empty state.
             if (lMainPosID == 0) {
                 return "";
@@ -852,12 +852,12 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             else {
                 // Quantities are converted from the base unit to the position unit only when the
                 // two differ; a zero is never converted.
-                if(oPos.oMember.sProp("Unit") != oPos.oMember.sProp("BaseUnit")) {
+                if(oPos.oMember.get_sProp("Unit") != oPos.oMember.get_sProp("BaseUnit")) {
                     BusinessTasks.Base.ProductUnits.ProductUnit.gbConvertToTargetUnit(
-                        oClientInfo, cValue, oPos.oMember.sProp("Unit"), 
-                        oPos.oMember.lProp("ProductID"), ref cValue);
+                        oClientInfo, cValue, oPos.oMember.get_sProp("Unit"), 
+                        oPos.oMember.get_lProp("ProductID"), ref cValue);
                 }
-                sValue=cValue.gsFormatNumber(oPos.oMember.lProp("QuantityDecimals"));
+                sValue=cValue.gsFormatNumber(oPos.oMember.get_lProp("QuantityDecimals"));
             }
             return sValue;
         }
@@ -871,7 +871,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                 return DataMethods.gsGetDBValue(oClientInfo, "ConditionDesc", 
                                                 "tdPaymentConditions",
                                                 "ConditionID=" +
-                                                oPayment.oMember.lProp("PaymentCondition"));
+                                                oPayment.oMember.get_lProp("PaymentCondition"));
             }
             catch {
                 return "";
@@ -879,7 +879,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         }
 
         private string msGetUStGParagraphText(ClientInfo oClientInfo, BusinessTasks.Purchase.Orders.PurchaseOrder oOrder) {
-            int lTaxation=oOrder.oMember.lProp("Taxation");
+            int lTaxation=oOrder.oMember.get_lProp("Taxation");
             string sText=DataMethods.gsGetDBValue(oClientInfo, "PrintText", 
                                                   "tdTaxBusinessPartners",
                                                   "SalesTax=0 And TaxID=" +
@@ -892,7 +892,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             // The section sign is turned into an HTML entity before translation, so dictionary
             // keys must carry the entity.
             sText = StringFunctions.Replace(sText, "§", "&sect;");
-            sText = Dictionary.gsTranslateUserLanguage(oClientInfo, sText, oOrder.oMember.sProp("Language"));
+            sText = Dictionary.gsTranslateUserLanguage(oClientInfo, sText, oOrder.oMember.get_sProp("Language"));
 
             //Add tax notes for all tax rates
             foreach (BusinessTasks.Purchase.Orders.PurchaseOrderTax oTax in oOrder.Taxes) {
@@ -905,7 +905,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         sText = sText + "<br>";
                     }
                     sText = sText + Dictionary.gsTranslateUserLanguage(oClientInfo, sTaxText,
-                                                                       oOrder.oMember.sProp("Language"));
+                                                                       oOrder.oMember.get_sProp("Language"));
                 }
             }
             return sText;
@@ -916,7 +916,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         /// do not calculate again.
         /// </summary>
         private void mReadNetWeight(ClientInfo oClientInfo, BusinessTasks.Purchase.Orders.PurchaseOrder oOrder) {
-            if (oOrder.oMember.bProp("NetWeightSumCalc", false)) {
+            if (oOrder.oMember.get_bProp("NetWeightSumCalc", false)) {
                 return;
             }
             BusinessTasks.Purchase.Orders.PurchaseOrderMethods.gbCalcOrderNetWeight(oClientInfo, oOrder);

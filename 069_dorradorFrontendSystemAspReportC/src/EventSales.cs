@@ -7,6 +7,7 @@ using dorrador.Sys.Tools;
 using dorrador.FrontendApp.AspSalesTools;
 using dorrador.FrontendSystem.AspReports;
 using dorrador.BusinessTasks.Sales.Orders;
+using SalesOrderInfo = dorrador.FrontendApp.AspSalesTools.SalesOrderInfo;
 
 namespace dorrador.FrontendSystem.AspReportCustomFields
 {
@@ -32,8 +33,8 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         {
             // Only data sources of type 4 are handled. The source name is compared in lower case.
             DynamicObject oDynParam = (DynamicObject)oParam;
-            string sServiceName = oDynParam.sProp("DataSource", "").ToLower();
-            int lServiceType = oDynParam.lProp("DataSourceType", 0);
+            string sServiceName = oDynParam.get_sProp("DataSource", "").ToLower();
+            int lServiceType = oDynParam.get_lProp("DataSourceType", 0);
             if (lServiceType != 4) return;
             switch (sServiceName)
             {
@@ -58,7 +59,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         private string msGetOrderCarrierText(string sTemplate, SmartReport oReport, SalesOrder oOrder)
         {
             if (string.IsNullOrEmpty(sTemplate)) sTemplate = "$1 $2";
-            string sCurrUnit = oOrder.oMember.sProp("CurrUnit", "");
+            string sCurrUnit = oOrder.oMember.get_sProp("CurrUnit", "");
             string sCurrSign = string.Empty;
             string sCurrDesc = string.Empty;
             // The currency table is read only when the template actually uses $3 or $4. When no
@@ -72,7 +73,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     sCurrSign = frs[1].sValue; 
                 }
             }            
-            return sTemplate.Replace("$1", oReport.oUserParams.cProp("OrderCarrier",0).gsFormatNumber(2))
+            return sTemplate.Replace("$1", oReport.oUserParams.get_cProp("OrderCarrier",0).gsFormatNumber(2))
                 .Replace("$2", sCurrUnit)
                 .Replace("$3", sCurrSign)
                 .Replace("$4", sCurrDesc);
@@ -80,15 +81,15 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 
         private void mGetSalesOrderField(ClientInfo oClientInfo, DynamicObject oDynParam)
         {
-            SmartReport oSmartReport = (SmartReport)oDynParam.oProp("SmartReport");
-            SalesOrder oOrder = (SalesOrder)oSmartReport.oUserParams.oProp("CurrentSalesOrder");
+            SmartReport oSmartReport = (SmartReport)oDynParam.get_oProp("SmartReport");
+            SalesOrder oOrder = (SalesOrder)oSmartReport.oUserParams.get_oProp("CurrentSalesOrder");
             if (oOrder == null) return;
             string sValue = "";
             bool bUseValue = true;
 
             // Field names are compared in lower case. Unknown fields set UseValue to false, so the
             // report keeps its own value.
-            string sField = oDynParam.sProp("DataField", "").ToLower();
+            string sField = oDynParam.get_sProp("DataField", "").ToLower();
             switch (sField)
             {
                 case "ordersum":
@@ -96,52 +97,52 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     // printed. Without this reset, the "prices"/"discounts"/"*carrier" fields
                     // would keep adding onto the previous value. UseValue stays false, so the
                     // report prints its own sum.
-                    oSmartReport.oUserParams.Prop("OrderCarrierText", string.Empty);
-                    oSmartReport.oUserParams.Prop("OrderCarrier", 0);
+                    oSmartReport.oUserParams.set_Prop("OrderCarrierText", string.Empty);
+                    oSmartReport.oUserParams.set_Prop("OrderCarrier", 0);
                     bUseValue = false;
                     break;
 
                 case "cf_userdesc":
                     {
-                        sValue = User.gsGetUserDesc(oClientInfo, oOrder.oMember.sProp("UserName", ""));
+                        sValue = User.gsGetUserDesc(oClientInfo, oOrder.oMember.get_sProp("UserName", ""));
                         break;
                     }
                 case "cf_useremail":
                     {
-                        sValue = User.gsGetUserEMail(oClientInfo, oClientInfo.sAppName, oOrder.oMember.sProp("UserName", ""));
+                        sValue = User.gsGetUserEMail(oClientInfo, oClientInfo.sAppName, oOrder.oMember.get_sProp("UserName", ""));
                         break;
                     }
                 case "cf_userfax":
                     {
-                        sValue = User.gsGetUserFax(oClientInfo, oClientInfo.sAppName, oOrder.oMember.sProp("UserName", ""));
+                        sValue = User.gsGetUserFax(oClientInfo, oClientInfo.sAppName, oOrder.oMember.get_sProp("UserName", ""));
                         break;
                     }
                 case "cf_usertelephone":
                     {
-                        sValue = User.gsGetUserTelephone(oClientInfo, oClientInfo.sAppName, oOrder.oMember.sProp("UserName", ""));
+                        sValue = User.gsGetUserTelephone(oClientInfo, oClientInfo.sAppName, oOrder.oMember.get_sProp("UserName", ""));
                         break;
                     }
                 case "cf_usertitle":
                     {
-                        sValue =  DataMethods.gsGetDBValue(oClientInfo, "UserAddrTitle", "tsUsers", "UserInitials=" + oOrder.oMember.sProp("UserName", "").gs2Sql(),
+                        sValue =  DataMethods.gsGetDBValue(oClientInfo, "UserAddrTitle", "tsUsers", "UserInitials=" + oOrder.oMember.get_sProp("UserName", "").gs2Sql(),
                             "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem);
                         break;
                     }
                 case "cf_addressline":
                     {
-                        sValue = GeneralProperties.gsGetGeneralPropertyDefault(oClientInfo, "AddressLine", "", oOrder.oMember.lProp("DivisionNr",0));
+                        sValue = GeneralProperties.gsGetGeneralPropertyDefault(oClientInfo, "AddressLine", "", oOrder.oMember.get_lProp("DivisionNr",0));
                         break;
                     }
                 case "cf_addresslinef":
                     {
                         sValue = "<div style='border-bottom:1px solid black;text-align:center;font-size:0.8em;'>" +
-                            GeneralProperties.gsGetGeneralPropertyDefault(oClientInfo, "AddressLine", "", oOrder.oMember.lProp("DivisionNr", 0)) +
+                            GeneralProperties.gsGetGeneralPropertyDefault(oClientInfo, "AddressLine", "", oOrder.oMember.get_lProp("DivisionNr", 0)) +
                             "</div>";
                         break;
                     }
                 case "cf_divisioncity":
                     {
-                        sValue = GeneralProperties.gsGetGeneralPropertyDefault(oClientInfo, "City", "", oOrder.oMember.lProp("DivisionNr", 0));
+                        sValue = GeneralProperties.gsGetGeneralPropertyDefault(oClientInfo, "City", "", oOrder.oMember.get_lProp("DivisionNr", 0));
                         break;
                     }
                 case "cf_paymentconditionsblock":
@@ -177,14 +178,14 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     {
                         // Wenn die Kommissionsanschrift leer ist
                         // wird die Auftraggeberanschrift gedruckt
-                        string sContactName = oOrder.oMember.sProp("ContactName", "");
+                        string sContactName = oOrder.oMember.get_sProp("ContactName", "");
                         // ContactName is blanked on the shared order object only for the duration
                         // of the block build. It is restored after the build, so later fields
                         // still see the contact. An exception between these lines would leave it
                         // blank.
                         if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOrderPrint_HideContactInInvoice", false))
                         {
-                            oOrder.oMember.Prop("ContactName", "");
+                            oOrder.oMember.set_Prop("ContactName", "");
                         }
                         // An empty payment address falls back to the order address.
                         if (mbCheckAddressesEmpty(oClientInfo, oOrder.oMember, 2))
@@ -196,7 +197,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                             sValue = msGetAddressBlock(oClientInfo, oOrder.oMember, 2, "", false);
                         }
                         // Restores the contact name saved before the optional blanking.
-                        oOrder.oMember.Prop("ContactName", sContactName);
+                        oOrder.oMember.set_Prop("ContactName", sContactName);
                         break;
                     }
                 case "cf_addressblockinvoicediv":
@@ -208,7 +209,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         if (!mbCheckAddressesEmpty(oClientInfo, oOrder.oMember, 2)
                             && !mbCheckAddressesEqual(oClientInfo, oOrder.oMember, 0, 2))
                         {
-                            string sHead = "<u>" + Dictionary.gsTranslateUserLanguage(oClientInfo, sPurchaseAddressTxt, oOrder.oMember.sProp("Language", "")) + "</u>";
+                            string sHead = "<u>" + Dictionary.gsTranslateUserLanguage(oClientInfo, sPurchaseAddressTxt, oOrder.oMember.get_sProp("Language", "")) + "</u>";
                             sValue = msGetAddressBlock(oClientInfo, oOrder.oMember, 2, sHead, false);
                         }
                         break;
@@ -221,7 +222,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         if (!mbCheckAddressesEmpty(oClientInfo, oOrder.oMember, 1)
                             && !mbCheckAddressesEqual(oClientInfo, oOrder.oMember, 0, 1))
                         {
-                            string sHead = "<u>" + Dictionary.gsTranslateUserLanguage(oClientInfo, sDeliveryAddressTxt, oOrder.oMember.sProp("Language", "")) + "</u>";
+                            string sHead = "<u>" + Dictionary.gsTranslateUserLanguage(oClientInfo, sDeliveryAddressTxt, oOrder.oMember.get_sProp("Language", "")) + "</u>";
                             sValue = msGetAddressBlock(oClientInfo, oOrder.oMember, 1, sHead, false);
                         }
                         break;
@@ -235,7 +236,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         if (!mbCheckAddressesEmpty(oClientInfo, oOrder.oMember, 1)
                             && !mbCheckAddressesEqual(oClientInfo, oOrder.oMember, 1, 0))
                         {
-                            string sHead = "<u>" + Dictionary.gsTranslateUserLanguage(oClientInfo, sOrderAddressTxt, oOrder.oMember.sProp("Language", "")) + "</u>";
+                            string sHead = "<u>" + Dictionary.gsTranslateUserLanguage(oClientInfo, sOrderAddressTxt, oOrder.oMember.get_sProp("Language", "")) + "</u>";
                             sValue = msGetAddressBlock(oClientInfo, oOrder.oMember, 0, sHead, false);
                         }
                         break;
@@ -248,7 +249,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         if (!mbCheckAddressesEmpty(oClientInfo, oOrder.oMember, 2)
                             && !mbCheckAddressesEqual(oClientInfo, oOrder.oMember, 2, 0))
                         {
-                            string sHead = "<u>" + Dictionary.gsTranslateUserLanguage(oClientInfo, sOrderAddressTxt, oOrder.oMember.sProp("Language", "")) + "</u>";
+                            string sHead = "<u>" + Dictionary.gsTranslateUserLanguage(oClientInfo, sOrderAddressTxt, oOrder.oMember.get_sProp("Language", "")) + "</u>";
                             
                             sValue = msGetAddressBlock(oClientInfo, oOrder.oMember, 0, sHead, false);
                         }
@@ -264,7 +265,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                      break;                                
                 case "cf_shipmentconddesc":
                     {
-                        string sCondition = oOrder.oMember.sProp("ShipmentCondition", "");
+                        string sCondition = oOrder.oMember.get_sProp("ShipmentCondition", "");
                         if (sCondition.bIsNotNullOrEmpty())
                             sValue = DataMethods.gsGetDBValue(oClientInfo, "ShipmentCondDesc", "tdShipmentConditions", "ShipmentCondName=" + sCondition.gs2Sql());
                         break;
@@ -272,7 +273,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 
                 case "cf_deliveryconddesc":
                     {
-                        string sCondition = oOrder.oMember.sProp("DeliveryCondition", "");
+                        string sCondition = oOrder.oMember.get_sProp("DeliveryCondition", "");
                         if (sCondition.bIsNotNullOrEmpty())
                             sValue = DataMethods.gsGetDBValue(oClientInfo, "DeliveryCondDesc", "tdDeliveryConditions", "DeliveryCondName=" + sCondition.gs2Sql());
                         break;
@@ -293,7 +294,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                 case "cf_netweightsum":
                     {
                         mReadNetWeight(oClientInfo, oOrder);
-                        sValue = StringFunctions.Format(oOrder.oMember.cProp("NetWeightSum", 0), "#,##0.0###");
+                        sValue = StringFunctions.Format(oOrder.oMember.get_cProp("NetWeightSum", 0), "#,##0.0###");
                         break;
                     }
 
@@ -302,17 +303,17 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     break;
             }
 
-            oDynParam.Prop("Value", sValue);
-            oDynParam.Prop("UseValue", bUseValue);
+            oDynParam.set_Prop("Value", sValue);
+            oDynParam.set_Prop("UseValue", bUseValue);
         }
 
 
         private void mGetSalesOrderPosField(ClientInfo oClientInfo, DynamicObject oDynParam)
         {
-            SmartReport oSmartReport = (SmartReport)oDynParam.oProp("SmartReport");
-            SalesOrder oOrder = (SalesOrder)oSmartReport.oUserParams.oProp("CurrentSalesOrder");
+            SmartReport oSmartReport = (SmartReport)oDynParam.get_oProp("SmartReport");
+            SalesOrder oOrder = (SalesOrder)oSmartReport.oUserParams.get_oProp("CurrentSalesOrder");
             if (oOrder == null) return;
-            Recordset oDataset = (Recordset)oDynParam.oProp("Recordset");
+            Recordset oDataset = (Recordset)oDynParam.get_oProp("Recordset");
             if (oDataset == null || oDataset.EOF) return;
             SalesOrderPos oPos = null;
             // A row without a usable oPosObject ends the call without setting Value or UseValue,
@@ -330,16 +331,16 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 
 
 
-            string sLanguage = oOrder.oMember.sProp("Language", "");
+            string sLanguage = oOrder.oMember.get_sProp("Language", "");
             // The carry-over template is looked up for every position field call. A row matches
             // the report, the order language or no language, and division 0 or the order's
             // division. Which row wins when several match is left to the database query.
             string sOrderCarrierText = DataMethods.gsGetDBValueCache(oClientInfo, "OrderCarrierText", "tdSmartReportDocuments", "SmartReportID=" + oSmartReport.lReportID.ToString()
                       + " AND (LanguageID = " + sLanguage.gs2Sql() + " OR LanguageID IS NULL)"
-                      + " AND (DivisionNr = 0 OR DivisionNr = " + oOrder.oMember.lProp("DivisionNr",0).ToString()+")");
+                      + " AND (DivisionNr = 0 OR DivisionNr = " + oOrder.oMember.get_lProp("DivisionNr",0).ToString()+")");
 
            
-            string sField = oDynParam.sProp("DataField", "").ToLower();
+            string sField = oDynParam.get_sProp("DataField", "").ToLower();
 
             switch (sField)
             {
@@ -347,7 +348,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                 // reset here.
                 case "cf_variantstext":
                     // Print call so force print variant info
-                    oOrder.oMember.Prop("tmpPrintMode", true);
+                    oOrder.oMember.set_Prop("tmpPrintMode", true);
                     sValue = SalesOrderInfo.gsGetVariantsText(oClientInfo, oOrder, oPos, true);
                     break;
 
@@ -355,9 +356,9 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     // The label is printed only for positions with a non-zero discount. The charge
                     // type prints the surcharge label, and every other type prints the discount
                     // label.
-                    if (oPos.oMember.cProp("Discount", 0) != 0)
+                    if (oPos.oMember.get_cProp("Discount", 0) != 0)
                     {
-                        if (oPos.oMember.lProp("DiscountType", 0) == (int)PublicEnums.wfEnumPosExtType.wfPEXT_CHARGE_P)
+                        if (oPos.oMember.get_lProp("DiscountType", 0) == (int)PublicEnums.wfEnumPosExtType.wfPEXT_CHARGE_P)
                             sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, "Aufschlag", sLanguage) + "(%)";
                         else
                             sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, "Rabatt", sLanguage) + "(%)";
@@ -369,7 +370,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     break;
 
                 case "cf_referenceprodtext":
-                    string sRef = oPos.oMember.sProp("ReferenceNumber", "");
+                    string sRef = oPos.oMember.get_sProp("ReferenceNumber", "");
                     // The label comes from a property, with a built-in default text, and is
                     // followed by the customer's reference number.
                     if (sRef.bIsNotNullOrEmpty())
@@ -400,9 +401,9 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     {
                         // The position delivery date is printed only when it differs from the
                         // order date, or from the booking date when there is no order date.
-                        DateTime dDelDate = oPos.oMember.dtProp("DeliveryDate", DateTime.MinValue);
-                        if( dDelDate.gbDate() )
-                            if (oPos.oMember.dtProp("DeliveryDate", DateTime.MinValue) != mdtGetOrderDate(oOrder.oMember))
+                        DateTime dDelDate = oPos.oMember.get_dtProp("DeliveryDate", DateTime.MinValue);
+                        if( DataTypeFunctions.gbDate((object)dDelDate) )
+                            if (oPos.oMember.get_dtProp("DeliveryDate", DateTime.MinValue) != mdtGetOrderDate(oOrder.oMember))
                             {
                                 sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, "Liefertermin", sLanguage) + ": " + dDelDate.ToShortDateString();
                             }
@@ -412,9 +413,9 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     {
                         // Here the comparison is against the order's own delivery date instead of
                         // the order date.
-                        DateTime dDelDate = oPos.oMember.dtProp("DeliveryDate", DateTime.MinValue);
-                        if (dDelDate.gbDate())
-                            if (oPos.oMember.dtProp("DeliveryDate", DateTime.MinValue) != oOrder.oMember.dtProp("DeliveryDate", DateTime.MinValue))
+                        DateTime dDelDate = oPos.oMember.get_dtProp("DeliveryDate", DateTime.MinValue);
+                        if (DataTypeFunctions.gbDate((object)dDelDate))
+                            if (oPos.oMember.get_dtProp("DeliveryDate", DateTime.MinValue) != oOrder.oMember.get_dtProp("DeliveryDate", DateTime.MinValue))
                             {
                                 sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, "Liefertermin", sLanguage) + ": " + dDelDate.ToShortDateString();
                             }
@@ -422,11 +423,11 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     }
 				case "cf_deliveryweek":
                     {
-                        DateTime dDelDate = oPos.oMember.dtProp("DeliveryDate", DateTime.MinValue);
+                        DateTime dDelDate = oPos.oMember.get_dtProp("DeliveryDate", DateTime.MinValue);
 
-                        if (dDelDate.gbDate())
+                        if (DataTypeFunctions.gbDate((object)dDelDate))
                         {
-                            sValue = dDelDate.gsDateToWeek(4);
+                            sValue = DataTypeFunctions.gsDateToWeek(dDelDate, 4);
                         }
                     
                         break;
@@ -434,15 +435,15 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 
                 case "cf_deliveryweekauto":
                     {
-                        DateTime dDelDate = oPos.oMember.dtProp("DeliveryDate", DateTime.MinValue);
+                        DateTime dDelDate = oPos.oMember.get_dtProp("DeliveryDate", DateTime.MinValue);
 
-                        if (dDelDate.gbDate())
+                        if (DataTypeFunctions.gbDate((object)dDelDate))
                         {
                             // ShowDeliveryWeek switches between the week format and the short
                             // date.
-                            if (oOrder.oMember.bProp("ShowDeliveryWeek", false))
+                            if (oOrder.oMember.get_bProp("ShowDeliveryWeek", false))
                             {
-                                sValue = dDelDate.gsDateToWeek(4);
+                                sValue = DataTypeFunctions.gsDateToWeek(dDelDate, 4);
                             }
                             else
                             {
@@ -474,13 +475,13 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 
                 case "cf_taxrate":
                     {
-                        sValue = DataMethods.gcGetDBValue(oClientInfo, "TaxRate", "tdTaxKeys", "TaxKey=" + oPos.oMember.lProp("TaxKey", 0).ToString()).gsCStr();
+                        sValue = DataMethods.gcGetDBValue(oClientInfo, "TaxRate", "tdTaxKeys", "TaxKey=" + oPos.oMember.get_lProp("TaxKey", 0).ToString()).gsCStr();
                         break;
                     }
                 case "cf_dutyratenumbertext":
                     {
-                        int lTaxation = oOrder.oMember.lProp("Taxation", 0);
-                        int lProdId = oPos.oMember.lProp("ProductID", 0);
+                        int lTaxation = oOrder.oMember.get_lProp("Taxation", 0);
+                        int lProdId = oPos.oMember.get_lProp("ProductID", 0);
                         // Only the three taxation types listed here print a customs tariff number,
                         // and only for positions that reference a product.
                         if ((lTaxation == (int)PublicEnums.wfEnuTaxTypTaxation.wfTTG_TaxationEU_EU ||
@@ -502,7 +503,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                 case "cf_dutyratenumbersourcecountry":
                     {
                         string sCountry;
-                        int lWarehouseID = oPos.oMember.lProp("WarehouseID", 0);
+                        int lWarehouseID = oPos.oMember.get_lProp("WarehouseID", 0);
                         // The source country is taken from the warehouse address, with the
                         // division's Country property as fallback. A found number is prefixed with
                         // that country code and a space.
@@ -523,7 +524,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         string sOwnGroup;
                         string sCountryGroup;
 
-                        int lWarehouseID = oPos.oMember.lProp("WarehouseID", 0);
+                        int lWarehouseID = oPos.oMember.get_lProp("WarehouseID", 0);
                         // The own country is the country of the position's warehouse address. When
                         // none is found, the division's Country property is used.
                         sOwnCountry = DataMethods.gsGetDBValue(oClientInfo, "Country", "tdWarehouses w INNER JOIN tdAddresses a ON w.AddressID=a.AddressID", "WarehouseID=" + lWarehouseID.ToString());
@@ -535,9 +536,9 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 
                         // The delivery address country is used only when both SACountry and
                         // SAName1 are filled. Otherwise the order address country is used.
-                        string sCountry = oOrder.oMember.sProp("SACountry", "");
-                        if (sCountry == "" || oOrder.oMember.sProp("SAName1", "") == "")
-                            sCountry = oOrder.oMember.sProp("Country", "");
+                        string sCountry = oOrder.oMember.get_sProp("SACountry", "");
+                        if (sCountry == "" || oOrder.oMember.get_sProp("SAName1", "") == "")
+                            sCountry = oOrder.oMember.get_sProp("Country", "");
 
                         sCountryGroup = DataMethods.gsGetDBValue(oClientInfo, "CountryGroup",
                             "tdCountries", "CountryID=" + sCountry.gs2Sql());
@@ -562,8 +563,8 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     }
                 case "cf_origincountrytext":
                     {
-                        int lTaxation = oOrder.oMember.lProp("Taxation", 0);
-                        int lProdId = oPos.oMember.lProp("ProductID", 0);
+                        int lTaxation = oOrder.oMember.get_lProp("Taxation", 0);
+                        int lProdId = oPos.oMember.get_lProp("ProductID", 0);
                         // Same taxation and product filter as cf_dutyratenumbertext. The stored
                         // origin country ID is replaced by its description before printing.
                         if ((lTaxation == (int)PublicEnums.wfEnuTaxTypTaxation.wfTTG_TaxationEU_EU ||
@@ -593,7 +594,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                 case "prices":
                     {
                         bUseValue = false;
-                        int lAType = oPos.oMember.lProp("PosType", 0);
+                        int lAType = oPos.oMember.get_lProp("PosType", 0);
                         if (lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_ArticlePos
                             || lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_FreePos
                             )
@@ -602,15 +603,15 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                             // OrderCarrier. The carry-over text is then rebuilt from the new
                             // total, so the text always shows the sum up to and including this
                             // row. Only article and free positions count here.
-                            oSmartReport.oUserParams.Prop("OrderCarrier", oSmartReport.oUserParams.cProp("OrderCarrier", 0) + oPos.oMember.cProp("PriceS", 0));
-                            oSmartReport.oUserParams.Prop("OrderCarrierText", msGetOrderCarrierText(sOrderCarrierText, oSmartReport, oOrder));
+                            oSmartReport.oUserParams.set_Prop("OrderCarrier", oSmartReport.oUserParams.get_cProp("OrderCarrier", 0) + oPos.oMember.get_cProp("PriceS", 0));
+                            oSmartReport.oUserParams.set_Prop("OrderCarrierText", msGetOrderCarrierText(sOrderCarrierText, oSmartReport, oOrder));
                         }
                         break;
                     }
                 case "discounts":
                     {
                         bUseValue = false;
-                        int lAType = oPos.oMember.lProp("PosType",0);
+                        int lAType = oPos.oMember.get_lProp("PosType",0);
                         if (lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_ArticlePos
                             || lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_FreePos
                             || lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_ExtPos)
@@ -618,14 +619,14 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                             // Same running total as "prices", but it adds DiscountS. Extension
                             // positions count here as well, so a discount on an extension position
                             // reduces the carried amount.
-                            oSmartReport.oUserParams.Prop("OrderCarrier", oSmartReport.oUserParams.cProp("OrderCarrier", 0) + oPos.oMember.cProp("DiscountS", 0));
-                            oSmartReport.oUserParams.Prop("OrderCarrierText", msGetOrderCarrierText(sOrderCarrierText, oSmartReport, oOrder));
+                            oSmartReport.oUserParams.set_Prop("OrderCarrier", oSmartReport.oUserParams.get_cProp("OrderCarrier", 0) + oPos.oMember.get_cProp("DiscountS", 0));
+                            oSmartReport.oUserParams.set_Prop("OrderCarrierText", msGetOrderCarrierText(sOrderCarrierText, oSmartReport, oOrder));
                         }
                         break;
                     }
                 case "cf_pricesdiscounts":
                     {
-                        int lAType = oPos.oMember.lProp("PosType",0);
+                        int lAType = oPos.oMember.get_lProp("PosType",0);
                         // Article, free and text positions print price plus discount. Extension
                         // and package positions print only the discount, and other types print
                         // nothing.
@@ -633,42 +634,42 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                             || lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_FreePos
                             || lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_TextPos)
                         {
-                            sValue = Currencies.gsCurrFormat(oClientInfo, oPos.oMember.cProp("PriceS", 0) + oPos.oMember.cProp("DiscountS", 0),
-                                oOrder.oMember.sProp("CurrUnit", ""));
+                            sValue = Currencies.gsCurrFormat(oClientInfo, oPos.oMember.get_cProp("PriceS", 0) + oPos.oMember.get_cProp("DiscountS", 0),
+                                oOrder.oMember.get_sProp("CurrUnit", ""));
                         }
                         else if(lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_ExtPos
                             || lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_ArticlePackage)
                         {
-                            sValue = Currencies.gsCurrFormat(oClientInfo, oPos.oMember.cProp("DiscountS", 0),
-                                oOrder.oMember.sProp("CurrUnit", ""));
+                            sValue = Currencies.gsCurrFormat(oClientInfo, oPos.oMember.get_cProp("DiscountS", 0),
+                                oOrder.oMember.get_sProp("CurrUnit", ""));
                         }
                         break;
                     }
                 case "cf_pricesdiscountscarrier":
                     {
-                        int lAType = oPos.oMember.lProp("PosType", 0);
+                        int lAType = oPos.oMember.get_lProp("PosType", 0);
                         decimal cCarrierAdd=0;
                         if (lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_ArticlePos
                             || lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_FreePos
                             || lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_TextPos)
                         {
-                            cCarrierAdd = oPos.oMember.cProp("PriceS", 0) + oPos.oMember.cProp("DiscountS", 0);
+                            cCarrierAdd = oPos.oMember.get_cProp("PriceS", 0) + oPos.oMember.get_cProp("DiscountS", 0);
                         }
                         else if (lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_ExtPos
                             || lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_ArticlePackage)
                         {
-                            cCarrierAdd = oPos.oMember.cProp("DiscountS", 0);
+                            cCarrierAdd = oPos.oMember.get_cProp("DiscountS", 0);
                         }
 
                         // Unlike "prices"/"discounts", this adds the combined position amount to
                         // the running total and also prints it. Text positions add
                         // PriceS+DiscountS, extension and package positions add only DiscountS,
                         // and any other type adds 0 but still refreshes the text.
-                        oSmartReport.oUserParams.Prop("OrderCarrier", oSmartReport.oUserParams.cProp("OrderCarrier", 0) + cCarrierAdd);
-                        oSmartReport.oUserParams.Prop("OrderCarrierText", msGetOrderCarrierText(sOrderCarrierText, oSmartReport, oOrder));
+                        oSmartReport.oUserParams.set_Prop("OrderCarrier", oSmartReport.oUserParams.get_cProp("OrderCarrier", 0) + cCarrierAdd);
+                        oSmartReport.oUserParams.set_Prop("OrderCarrierText", msGetOrderCarrierText(sOrderCarrierText, oSmartReport, oOrder));
 
                         sValue = Currencies.gsCurrFormat(oClientInfo, cCarrierAdd,
-                                oOrder.oMember.sProp("CurrUnit", ""));
+                                oOrder.oMember.get_sProp("CurrUnit", ""));
                         break;
                     }
                 case "cf_posunittextadd":
@@ -676,12 +677,12 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         // The conversion line appears only when the position unit differs from the
                         // base unit. The units are translated and the conversion factor is
                         // inserted unchanged.
-                        if (oPos.oMember.sProp("Unit", "") != oPos.oMember.sProp("BaseUnit", ""))
+                        if (oPos.oMember.get_sProp("Unit", "") != oPos.oMember.get_sProp("BaseUnit", ""))
                         {                            
                             sValue = Dictionary.gsTranslateUserLanguageCache(oClientInfo, "1 $1 enthält $2 $3", sLanguage);
-                            sValue = sValue.Replace("$1", Dictionary.gsTranslateUserLanguageCache(oClientInfo, oPos.oMember.sProp("Unit", ""), sLanguage));
-                            sValue = sValue.Replace("$2", oPos.oMember.sProp("UnitConversion", ""));
-                            sValue = sValue.Replace("$3", Dictionary.gsTranslateUserLanguageCache(oClientInfo, oPos.oMember.sProp("BaseUnit", ""), sLanguage));
+                            sValue = sValue.Replace("$1", Dictionary.gsTranslateUserLanguageCache(oClientInfo, oPos.oMember.get_sProp("Unit", ""), sLanguage));
+                            sValue = sValue.Replace("$2", oPos.oMember.get_sProp("UnitConversion", ""));
+                            sValue = sValue.Replace("$3", Dictionary.gsTranslateUserLanguageCache(oClientInfo, oPos.oMember.get_sProp("BaseUnit", ""), sLanguage));
 
                         }
                         else
@@ -691,44 +692,44 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 
                 case "cf_pricesdiscountssum":
                     {
-                        sValue = Currencies.gsCurrFormat(oClientInfo, oPos.oMember.cProp("PriceS", 0) + oPos.oMember.cProp("DiscountS", 0),
-                                oOrder.oMember.sProp("CurrUnit", ""));
+                        sValue = Currencies.gsCurrFormat(oClientInfo, oPos.oMember.get_cProp("PriceS", 0) + oPos.oMember.get_cProp("DiscountS", 0),
+                                oOrder.oMember.get_sProp("CurrUnit", ""));
                         break;
                     }
                 case "cf_pricesdiscountssumcarrier":
                     {
-                        int lAType = oPos.oMember.lProp("PosType", 0);
+                        int lAType = oPos.oMember.get_lProp("PosType", 0);
                         decimal cCarrierAdd = 0;
                         if (lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_ArticlePos
                             || lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_FreePos
                             || lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_TextPos)
                         {
-                            cCarrierAdd = oPos.oMember.cProp("PriceS", 0) + oPos.oMember.cProp("DiscountS", 0);
+                            cCarrierAdd = oPos.oMember.get_cProp("PriceS", 0) + oPos.oMember.get_cProp("DiscountS", 0);
                         }
                         else if (lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_ExtPos
                             || lAType == (int)PublicEnums.wfEnumPosTypes.wfPOT_ArticlePackage)
                         {
-                            cCarrierAdd = oPos.oMember.cProp("DiscountS", 0);
+                            cCarrierAdd = oPos.oMember.get_cProp("DiscountS", 0);
                         }
 
                         // Same carry-over rule as cf_pricesdiscountscarrier. The printed value,
                         // however, is always PriceS+DiscountS, whatever the position type, so the
                         // printed amount and the added amount can differ for extension and package
                         // positions.
-                        oSmartReport.oUserParams.Prop("OrderCarrier", oSmartReport.oUserParams.cProp("OrderCarrier", 0) + cCarrierAdd);
-                        oSmartReport.oUserParams.Prop("OrderCarrierText", msGetOrderCarrierText(sOrderCarrierText, oSmartReport, oOrder));
+                        oSmartReport.oUserParams.set_Prop("OrderCarrier", oSmartReport.oUserParams.get_cProp("OrderCarrier", 0) + cCarrierAdd);
+                        oSmartReport.oUserParams.set_Prop("OrderCarrierText", msGetOrderCarrierText(sOrderCarrierText, oSmartReport, oOrder));
 
-                        sValue = Currencies.gsCurrFormat(oClientInfo, oPos.oMember.cProp("PriceS", 0) + oPos.oMember.cProp("DiscountS", 0),
-                                oOrder.oMember.sProp("CurrUnit", ""));
+                        sValue = Currencies.gsCurrFormat(oClientInfo, oPos.oMember.get_cProp("PriceS", 0) + oPos.oMember.get_cProp("DiscountS", 0),
+                                oOrder.oMember.get_sProp("CurrUnit", ""));
                         break;
                     }
                 case "cf_alternativepostype":
                     {
                         // Only text positions get an alternative label. An unknown or empty type
                         // description falls back to "Alternativ:".
-                        if ((int)PublicEnums.wfEnumPosTypes.wfPOT_TextPos == oPos.oMember.lProp("PosType", 0))
+                        if ((int)PublicEnums.wfEnumPosTypes.wfPOT_TextPos == oPos.oMember.get_lProp("PosType", 0))
                         {
-                            string sAlternativeTypeText = DataMethods.gsGetDBValue(oClientInfo, "TypeDesc", "tdSalesOrderPosAlternativeTypes", "TypeID=" + oPos.oMember.lProp("AdditionalID", 0));
+                            string sAlternativeTypeText = DataMethods.gsGetDBValue(oClientInfo, "TypeDesc", "tdSalesOrderPosAlternativeTypes", "TypeID=" + oPos.oMember.get_lProp("AdditionalID", 0));
                             if (sAlternativeTypeText.bIsNullOrEmpty())
                             {
                                 sAlternativeTypeText = "Alternativ:";
@@ -740,13 +741,13 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                 case "cf_netweight":
                     {
                         mReadNetWeight(oClientInfo, oOrder);
-                        sValue = StringFunctions.Format(oPos.oMember.cProp("NetWeight", 0), "#,##0.0###");
+                        sValue = StringFunctions.Format(oPos.oMember.get_cProp("NetWeight", 0), "#,##0.0###");
                         break;
                     }
                 case "cf_netweights":
                     {
                         mReadNetWeight(oClientInfo, oOrder);
-                        sValue = StringFunctions.Format(oPos.oMember.cProp("NetWeightS", 0), "#,##0.0###");
+                        sValue = StringFunctions.Format(oPos.oMember.get_cProp("NetWeightS", 0), "#,##0.0###");
                         break;
                     }
 
@@ -755,21 +756,21 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     break;
             }
 
-            oDynParam.Prop("Value", sValue);
-            oDynParam.Prop("UseValue", bUseValue);
+            oDynParam.set_Prop("Value", sValue);
+            oDynParam.set_Prop("UseValue", bUseValue);
         }
 
         private void mGetSalesOrderTaxField(ClientInfo oClientInfo, DynamicObject oDynParam)
         {
-            SmartReport oSmartReport = (SmartReport)oDynParam.oProp("SmartReport");
-            SalesOrder oOrder = (SalesOrder)oSmartReport.oUserParams.oProp("CurrentSalesOrder");
+            SmartReport oSmartReport = (SmartReport)oDynParam.get_oProp("SmartReport");
+            SalesOrder oOrder = (SalesOrder)oSmartReport.oUserParams.get_oProp("CurrentSalesOrder");
             if (oOrder == null) return;
             string sValue = "";
             bool bUseValue = true;
-            Recordset oDataset = (Recordset)oDynParam.oProp("Recordset");
+            Recordset oDataset = (Recordset)oDynParam.get_oProp("Recordset");
             if (oDataset == null || oDataset.EOF) return;
 
-            string sField = oDynParam.sProp("DataField", "").ToLower();
+            string sField = oDynParam.get_sProp("DataField", "").ToLower();
 
             switch (sField)
             {
@@ -780,12 +781,12 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         // keys print the net or gross info text, where PriceType 0 means net.
                         if (Tax.glGetTaxCalculation(oClientInfo, lTaxKey) == (int)PublicEnums.wfEnuTaxTypTaxCalculation.wfTTG_TaxINCL)
                         {
-                            sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, Tax.gsGetTaxGroupDesc(oClientInfo, lTaxKey), oOrder.oMember.sProp("Language", ""));
+                            sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, Tax.gsGetTaxGroupDesc(oClientInfo, lTaxKey), oOrder.oMember.get_sProp("Language", ""));
                             break;
                         }
                         
-                        bool bNet = (oOrder.oMember.lProp("PriceType", 0) == 0);
-                        sValue = SalesOrderInfo.gsGetTaxInfoText(oClientInfo, bNet, oOrder.oMember.sProp("Language", ""));
+                        bool bNet = (oOrder.oMember.get_lProp("PriceType", 0) == 0);
+                        sValue = SalesOrderInfo.gsGetTaxInfoText(oClientInfo, bNet, oOrder.oMember.get_sProp("Language", ""));
 
                         break;
                     }
@@ -794,8 +795,8 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     break;
             }
 
-            oDynParam.Prop("Value", sValue);
-            oDynParam.Prop("UseValue", bUseValue);
+            oDynParam.set_Prop("Value", sValue);
+            oDynParam.set_Prop("UseValue", bUseValue);
         }
 
         public static string gsGetAddressBlock(ClientInfo oClientInfo, DynamicObject oDynOrderMember, int lType, string sHeader, bool bWithAddressLine)
@@ -815,7 +816,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             // When this property is set, contact names are hidden in every address type, and the
             // department line is suppressed as well.
             bool bHideContact = GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOrderPrint_HideContactInAllOrderTypes", false);
-            string sAddressLine = GeneralProperties.gsGetGeneralPropertyDefault(oClientInfo, "AddressLine", "", oDynOrderMember.lProp("DivisionNr",0));
+            string sAddressLine = GeneralProperties.gsGetGeneralPropertyDefault(oClientInfo, "AddressLine", "", oDynOrderMember.get_lProp("DivisionNr",0));
             if (sHeader.bIsNotNullOrEmpty())
             {
                 sValue = sValue + "<div><em>" + sHeader + "</em></div>";
@@ -831,25 +832,25 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             switch (lType)
             {
                 case 0:
-                    sValue = sValue + "<div>" + msBlockAddressTitle(oClientInfo, oDynOrderMember, lType) + oDynOrderMember.sProp("Name1", "") + "</div>";
-                    if (oDynOrderMember.sProp("Name2", "").bIsNotNullOrEmpty())
+                    sValue = sValue + "<div>" + msBlockAddressTitle(oClientInfo, oDynOrderMember, lType) + oDynOrderMember.get_sProp("Name1", "") + "</div>";
+                    if (oDynOrderMember.get_sProp("Name2", "").bIsNotNullOrEmpty())
                     {
-                        sValue = sValue + "<div>" + oDynOrderMember.sProp("Name2", "") + "</div>";
+                        sValue = sValue + "<div>" + oDynOrderMember.get_sProp("Name2", "") + "</div>";
                     }
                     
                     // The department line appears only for the order address, when the property is
                     // on and the order has a ContactID.
                     if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOrderPrint_ShowContactDepartment", false))
                     {
-                        if (oDynOrderMember.lProp("ContactID", 0) > 0)
+                        if (oDynOrderMember.get_lProp("ContactID", 0) > 0)
                         {
                             string sContactDep = DataMethods.gsGetDBValue(oClientInfo,
                             "cd.ContactDepartmentDesc", "tdContacts c  INNER JOIN tdContactDepartments cd on c.Department=cd.ContactDepartmentName",
-                            "ContactID=" + oDynOrderMember.lProp("ContactID", 0).ToString(), "");
+                            "ContactID=" + oDynOrderMember.get_lProp("ContactID", 0).ToString(), "");
                             if (!bHideContact && sContactDep.bIsNotNullOrEmpty())
                             {
                                 string sDeptPrefix = GeneralProperties.gsGetGeneralProperty(oClientInfo, "SalesOrderPrint_ContactDepartmentPrefix");
-                                sDeptPrefix = Dictionary.gsTranslateUserLanguage(oClientInfo, sDeptPrefix, oDynOrderMember.sProp("Language", ""));
+                                sDeptPrefix = Dictionary.gsTranslateUserLanguage(oClientInfo, sDeptPrefix, oDynOrderMember.get_sProp("Language", ""));
                                 // A non-empty prefix is separated from the department by a
                                 // non-breaking space.
                                 if (sDeptPrefix.Length > 0) sDeptPrefix += "&nbsp;";
@@ -858,30 +859,30 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         }
                     }
 
-                    if (!bHideContact && oDynOrderMember.sProp("ContactName", "").bIsNotNullOrEmpty())
+                    if (!bHideContact && oDynOrderMember.get_sProp("ContactName", "").bIsNotNullOrEmpty())
                     {
-                        sValue = sValue + "<div>" + oDynOrderMember.sProp("ContactName", "") + "</div>";
+                        sValue = sValue + "<div>" + oDynOrderMember.get_sProp("ContactName", "") + "</div>";
                     }
 
-                    sValue = sValue + "<div>" + oDynOrderMember.sProp("Street", "") + "</div>";
+                    sValue = sValue + "<div>" + oDynOrderMember.get_sProp("Street", "") + "</div>";
                     
-                    if (oDynOrderMember.sProp("Street2", "").bIsNotNullOrEmpty())
+                    if (oDynOrderMember.get_sProp("Street2", "").bIsNotNullOrEmpty())
                     {
-                        sValue = sValue + "<div>" + oDynOrderMember.sProp("Street2", "") + "</div>";
+                        sValue = sValue + "<div>" + oDynOrderMember.get_sProp("Street2", "") + "</div>";
                     }
                                         
                     // Without a postal code only the city is printed, so that no leading space
                     // appears.
-                    if (oDynOrderMember.sProp("PostalCode", "").bIsNotNullOrEmpty())
+                    if (oDynOrderMember.get_sProp("PostalCode", "").bIsNotNullOrEmpty())
                     {
-                         sValue = sValue +"<div>" + oDynOrderMember.sProp("PostalCode", "") + "&nbsp;" + oDynOrderMember.sProp("City", "") + "</div>";
+                         sValue = sValue +"<div>" + oDynOrderMember.get_sProp("PostalCode", "") + "&nbsp;" + oDynOrderMember.get_sProp("City", "") + "</div>";
                     }
                     else
                     {
-                        sValue = sValue + "<div>" + oDynOrderMember.sProp("City", "")+"</div>";
+                        sValue = sValue + "<div>" + oDynOrderMember.get_sProp("City", "")+"</div>";
                     }                    
                                                             
-                    sCountryPostal = msGetCountryPostal(oClientInfo, oDynOrderMember.sProp("Country", ""), oDynOrderMember.lProp("DivisionNr",0));
+                    sCountryPostal = msGetCountryPostal(oClientInfo, oDynOrderMember.get_sProp("Country", ""), oDynOrderMember.get_lProp("DivisionNr",0));
                     if (sCountryPostal.bIsNotNullOrEmpty())
                     {
                         sValue = sValue + "<div>" + sCountryPostal + "</div>";
@@ -891,33 +892,33 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                 case 1:
                     // The delivery block is printed only when at least one of SAName1, SAName2 or
                     // SAStreet is filled.
-                    if (oDynOrderMember.sProp("SAName1", "").bIsNotNullOrEmpty() || oDynOrderMember.sProp("SAName2", "").bIsNotNullOrEmpty()
-                        || oDynOrderMember.sProp("SAStreet", "").bIsNotNullOrEmpty())
+                    if (oDynOrderMember.get_sProp("SAName1", "").bIsNotNullOrEmpty() || oDynOrderMember.get_sProp("SAName2", "").bIsNotNullOrEmpty()
+                        || oDynOrderMember.get_sProp("SAStreet", "").bIsNotNullOrEmpty())
                     {
-                        sValue = sValue + "<div>" + msBlockAddressTitle(oClientInfo, oDynOrderMember, lType) + oDynOrderMember.sProp("SAName1", "") + "</div>";
-                        if (oDynOrderMember.sProp("SAName2", "").bIsNotNullOrEmpty())
+                        sValue = sValue + "<div>" + msBlockAddressTitle(oClientInfo, oDynOrderMember, lType) + oDynOrderMember.get_sProp("SAName1", "") + "</div>";
+                        if (oDynOrderMember.get_sProp("SAName2", "").bIsNotNullOrEmpty())
                         {
-                            sValue = sValue + "<div>" + oDynOrderMember.sProp("SAName2", "") + "</div>";
+                            sValue = sValue + "<div>" + oDynOrderMember.get_sProp("SAName2", "") + "</div>";
                         }
-                        if (!bHideContact && oDynOrderMember.sProp("SAContactName", "").bIsNotNullOrEmpty())
+                        if (!bHideContact && oDynOrderMember.get_sProp("SAContactName", "").bIsNotNullOrEmpty())
                         {
-                            sValue = sValue + "<div>" + oDynOrderMember.sProp("SAContactName", "") + "</div>";
+                            sValue = sValue + "<div>" + oDynOrderMember.get_sProp("SAContactName", "") + "</div>";
                         }
-                        sValue = sValue + "<div>" + oDynOrderMember.sProp("SAStreet", "") + "</div>";
-                        if (oDynOrderMember.sProp("SAStreet2", "").bIsNotNullOrEmpty())
+                        sValue = sValue + "<div>" + oDynOrderMember.get_sProp("SAStreet", "") + "</div>";
+                        if (oDynOrderMember.get_sProp("SAStreet2", "").bIsNotNullOrEmpty())
                         {
-                            sValue = sValue + "<div>" + oDynOrderMember.sProp("SAStreet2", "") + "</div>";
+                            sValue = sValue + "<div>" + oDynOrderMember.get_sProp("SAStreet2", "") + "</div>";
                         }
-                        if (oDynOrderMember.sProp("SAPostalCode", "").bIsNotNullOrEmpty())
+                        if (oDynOrderMember.get_sProp("SAPostalCode", "").bIsNotNullOrEmpty())
                         {
-                            sValue = sValue + "<div>" + oDynOrderMember.sProp("SAPostalCode", "") + "&nbsp;" + oDynOrderMember.sProp("SACity", "") + "</div>";
+                            sValue = sValue + "<div>" + oDynOrderMember.get_sProp("SAPostalCode", "") + "&nbsp;" + oDynOrderMember.get_sProp("SACity", "") + "</div>";
                         }
                         else
                         {
-                            sValue = sValue + "<div>" + oDynOrderMember.sProp("SACity", "")+"</div>";
+                            sValue = sValue + "<div>" + oDynOrderMember.get_sProp("SACity", "")+"</div>";
                         }
                         
-                        sCountryPostal = msGetCountryPostal(oClientInfo, oDynOrderMember.sProp("SACountry", ""), oDynOrderMember.lProp("DivisionNr",0));
+                        sCountryPostal = msGetCountryPostal(oClientInfo, oDynOrderMember.get_sProp("SACountry", ""), oDynOrderMember.get_lProp("DivisionNr",0));
                         if (sCountryPostal.bIsNotNullOrEmpty())
                         {
                             sValue = sValue + "<div>" + sCountryPostal + "</div>";
@@ -928,34 +929,34 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                 case 2:
                     // The payment block is printed only when at least one of PAName1, PAName2 or
                     // PAStreet is filled.
-                    if (oDynOrderMember.sProp("PAName1", "").bIsNotNullOrEmpty() 
-                        || oDynOrderMember.sProp("PAName2", "").bIsNotNullOrEmpty()
-                        || oDynOrderMember.sProp("PAStreet", "").bIsNotNullOrEmpty())
+                    if (oDynOrderMember.get_sProp("PAName1", "").bIsNotNullOrEmpty() 
+                        || oDynOrderMember.get_sProp("PAName2", "").bIsNotNullOrEmpty()
+                        || oDynOrderMember.get_sProp("PAStreet", "").bIsNotNullOrEmpty())
                     {
-                        sValue = sValue + "<div>" + msBlockAddressTitle(oClientInfo, oDynOrderMember, lType) + oDynOrderMember.sProp("PAName1", "") + "</div>";
-                        if (oDynOrderMember.sProp("PAName2", "").bIsNotNullOrEmpty())
+                        sValue = sValue + "<div>" + msBlockAddressTitle(oClientInfo, oDynOrderMember, lType) + oDynOrderMember.get_sProp("PAName1", "") + "</div>";
+                        if (oDynOrderMember.get_sProp("PAName2", "").bIsNotNullOrEmpty())
                         {
-                            sValue = sValue + "<div>" + oDynOrderMember.sProp("PAName2", "") + "</div>";
+                            sValue = sValue + "<div>" + oDynOrderMember.get_sProp("PAName2", "") + "</div>";
                         }
-                        if (!bHideContact && oDynOrderMember.sProp("PAContactName", "").bIsNotNullOrEmpty())
+                        if (!bHideContact && oDynOrderMember.get_sProp("PAContactName", "").bIsNotNullOrEmpty())
                         {
-                            sValue = sValue + "<div>" + oDynOrderMember.sProp("PAContactName", "") + "</div>";
+                            sValue = sValue + "<div>" + oDynOrderMember.get_sProp("PAContactName", "") + "</div>";
                         }
-                        sValue = sValue + "<div>" + oDynOrderMember.sProp("PAStreet", "") + "</div>";
-                        if (oDynOrderMember.sProp("PAStreet2", "").bIsNotNullOrEmpty())
+                        sValue = sValue + "<div>" + oDynOrderMember.get_sProp("PAStreet", "") + "</div>";
+                        if (oDynOrderMember.get_sProp("PAStreet2", "").bIsNotNullOrEmpty())
                         {
-                            sValue = sValue + "<div>" + oDynOrderMember.sProp("PAStreet2", "") + "</div>";
+                            sValue = sValue + "<div>" + oDynOrderMember.get_sProp("PAStreet2", "") + "</div>";
                         }
-                        if (oDynOrderMember.sProp("PAPostalCode", "").bIsNotNullOrEmpty())
+                        if (oDynOrderMember.get_sProp("PAPostalCode", "").bIsNotNullOrEmpty())
                         {
-                            sValue = sValue + "<div>" + oDynOrderMember.sProp("PAPostalCode", "") + "&nbsp;" + oDynOrderMember.sProp("PACity", "") + "</div>";
+                            sValue = sValue + "<div>" + oDynOrderMember.get_sProp("PAPostalCode", "") + "&nbsp;" + oDynOrderMember.get_sProp("PACity", "") + "</div>";
                         }
                         else
                         {
-                            sValue = sValue + "<div>" + oDynOrderMember.sProp("PACity", "")+"</div>";
+                            sValue = sValue + "<div>" + oDynOrderMember.get_sProp("PACity", "")+"</div>";
                         }
                                                 
-                        sCountryPostal = msGetCountryPostal(oClientInfo, oDynOrderMember.sProp("PACountry", ""), oDynOrderMember.lProp("DivisionNr",0));
+                        sCountryPostal = msGetCountryPostal(oClientInfo, oDynOrderMember.get_sProp("PACountry", ""), oDynOrderMember.get_lProp("DivisionNr",0));
                         if (sCountryPostal.bIsNotNullOrEmpty())
                         {
                             sValue = sValue + "<div>" + sCountryPostal + "</div>";
@@ -1001,13 +1002,13 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             switch (lType)
             {
                 case 0:
-                    lAddressID = oDynOrderMember.lProp("AddressID", 0);
+                    lAddressID = oDynOrderMember.get_lProp("AddressID", 0);
                     break;
                 case 1:
-                    lAddressID = oDynOrderMember.lProp("DeliveryAddressID", 0);
+                    lAddressID = oDynOrderMember.get_lProp("DeliveryAddressID", 0);
                     break;
                 case 2:
-                    lAddressID = oDynOrderMember.lProp("PaymentAddressID", 0);
+                    lAddressID = oDynOrderMember.get_lProp("PaymentAddressID", 0);
                     break;
 
             }
@@ -1023,7 +1024,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             {
                 return "";
             }
-            sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, sValue, oDynOrderMember.sProp("Language", ""));
+            sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, sValue, oDynOrderMember.get_sProp("Language", ""));
             sValue = sValue + " ";
             return sValue;
         }
@@ -1039,11 +1040,11 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             switch (lType)
             {
                 case 0:
-                    return oDynOrderMember.sProp("Name1", "").bIsNullOrEmpty() && oDynOrderMember.sProp("Name2", "").bIsNullOrEmpty();
+                    return oDynOrderMember.get_sProp("Name1", "").bIsNullOrEmpty() && oDynOrderMember.get_sProp("Name2", "").bIsNullOrEmpty();
                 case 1:
-                    return oDynOrderMember.sProp("SAName1", "").bIsNullOrEmpty() && oDynOrderMember.sProp("SAName2", "").bIsNullOrEmpty();
+                    return oDynOrderMember.get_sProp("SAName1", "").bIsNullOrEmpty() && oDynOrderMember.get_sProp("SAName2", "").bIsNullOrEmpty();
                 case 2:
-                    return oDynOrderMember.sProp("PAName1", "").bIsNullOrEmpty() && oDynOrderMember.sProp("PAName2", "").bIsNullOrEmpty();
+                    return oDynOrderMember.get_sProp("PAName1", "").bIsNullOrEmpty() && oDynOrderMember.get_sProp("PAName2", "").bIsNullOrEmpty();
                 default:
                     return true;
             }
@@ -1059,50 +1060,50 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             switch (lType1)
             {
                 case 1:
-                    sName1_1 = oDynOrderMember.sProp("SAName1", "");
-                    sName2_1 = oDynOrderMember.sProp("SAName2", "");
-                    sStreet1_1 = oDynOrderMember.sProp("SAStreet", "");
-                    sStreet2_1 = oDynOrderMember.sProp("SAStreet2", "");
-                    sCity1_1 = oDynOrderMember.sProp("SACity", "");
+                    sName1_1 = oDynOrderMember.get_sProp("SAName1", "");
+                    sName2_1 = oDynOrderMember.get_sProp("SAName2", "");
+                    sStreet1_1 = oDynOrderMember.get_sProp("SAStreet", "");
+                    sStreet2_1 = oDynOrderMember.get_sProp("SAStreet2", "");
+                    sCity1_1 = oDynOrderMember.get_sProp("SACity", "");
                     break;
                 case 2:
-                    sName1_1 = oDynOrderMember.sProp("PAName1", "");
-                    sName2_1 = oDynOrderMember.sProp("PAName2", "");
-                    sStreet1_1 = oDynOrderMember.sProp("PAStreet", "");
-                    sStreet2_1 = oDynOrderMember.sProp("PAStreet2", "");
-                    sCity1_1 = oDynOrderMember.sProp("PACity", "");
+                    sName1_1 = oDynOrderMember.get_sProp("PAName1", "");
+                    sName2_1 = oDynOrderMember.get_sProp("PAName2", "");
+                    sStreet1_1 = oDynOrderMember.get_sProp("PAStreet", "");
+                    sStreet2_1 = oDynOrderMember.get_sProp("PAStreet2", "");
+                    sCity1_1 = oDynOrderMember.get_sProp("PACity", "");
                     break;
                 default:
-                    sName1_1 = oDynOrderMember.sProp("Name1", "");
-                    sName2_1 = oDynOrderMember.sProp("Name2", "");
-                    sStreet1_1 = oDynOrderMember.sProp("Street", "");
-                    sStreet2_1 = oDynOrderMember.sProp("Street2", "");
-                    sCity1_1 = oDynOrderMember.sProp("City", "");
+                    sName1_1 = oDynOrderMember.get_sProp("Name1", "");
+                    sName2_1 = oDynOrderMember.get_sProp("Name2", "");
+                    sStreet1_1 = oDynOrderMember.get_sProp("Street", "");
+                    sStreet2_1 = oDynOrderMember.get_sProp("Street2", "");
+                    sCity1_1 = oDynOrderMember.get_sProp("City", "");
                     break;
             }
             string sName1_2, sName2_2, sStreet1_2, sStreet2_2, sCity1_2;
             switch (lType2)
             {
                 case 1:
-                    sName1_2 = oDynOrderMember.sProp("SAName1", "");
-                    sName2_2 = oDynOrderMember.sProp("SAName2", "");
-                    sStreet1_2 = oDynOrderMember.sProp("SAStreet", "");
-                    sStreet2_2 = oDynOrderMember.sProp("SAStreet2", "");
-                    sCity1_2 = oDynOrderMember.sProp("SACity", "");
+                    sName1_2 = oDynOrderMember.get_sProp("SAName1", "");
+                    sName2_2 = oDynOrderMember.get_sProp("SAName2", "");
+                    sStreet1_2 = oDynOrderMember.get_sProp("SAStreet", "");
+                    sStreet2_2 = oDynOrderMember.get_sProp("SAStreet2", "");
+                    sCity1_2 = oDynOrderMember.get_sProp("SACity", "");
                     break;
                 case 2:
-                    sName1_2 = oDynOrderMember.sProp("PAName1", "");
-                    sName2_2 = oDynOrderMember.sProp("PAName2", "");
-                    sStreet1_2 = oDynOrderMember.sProp("PAStreet", "");
-                    sStreet2_2 = oDynOrderMember.sProp("PAStreet2", "");
-                    sCity1_2 = oDynOrderMember.sProp("PACity", "");
+                    sName1_2 = oDynOrderMember.get_sProp("PAName1", "");
+                    sName2_2 = oDynOrderMember.get_sProp("PAName2", "");
+                    sStreet1_2 = oDynOrderMember.get_sProp("PAStreet", "");
+                    sStreet2_2 = oDynOrderMember.get_sProp("PAStreet2", "");
+                    sCity1_2 = oDynOrderMember.get_sProp("PACity", "");
                     break;
                 default:
-                    sName1_2 = oDynOrderMember.sProp("Name1", "");
-                    sName2_2 = oDynOrderMember.sProp("Name2", "");
-                    sStreet1_2 = oDynOrderMember.sProp("Street", "");
-                    sStreet2_2 = oDynOrderMember.sProp("Street2", "");
-                    sCity1_2 = oDynOrderMember.sProp("City", "");
+                    sName1_2 = oDynOrderMember.get_sProp("Name1", "");
+                    sName2_2 = oDynOrderMember.get_sProp("Name2", "");
+                    sStreet1_2 = oDynOrderMember.get_sProp("Street", "");
+                    sStreet2_2 = oDynOrderMember.get_sProp("Street2", "");
+                    sCity1_2 = oDynOrderMember.get_sProp("City", "");
                     break;
             }
             bool bequal = sName1_1 == sName1_2 && sName2_1 == sName2_2 && sStreet1_1 == sStreet1_2 && sStreet2_1 == sStreet2_2 && sCity1_1 == sCity1_2;
@@ -1117,28 +1118,28 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         /// </summary>
         private string msPosTextAdd(ClientInfo oClientInfo, DynamicObject oDynOrderMember, DynamicObject oDynPosMember)
         {
-            string sLang = oDynOrderMember.sProp("Language", "");
+            string sLang = oDynOrderMember.get_sProp("Language", "");
             string sValue = "";
-            decimal cPriceUnit = oDynPosMember.cProp("PriceUnit", 0);
+            decimal cPriceUnit = oDynPosMember.get_cProp("PriceUnit", 0);
             if (cPriceUnit > 0 && cPriceUnit != 1)
             {
                 string sPriceUnit = Dictionary.gsTranslateUserLanguage(oClientInfo, "Der Einzelpreis bezieht sich auf $1 $2", sLang);
                 sPriceUnit = StringFunctions.Replace(sPriceUnit, "$1", cPriceUnit.gsCStr());
-                sValue = "<nobr>" + StringFunctions.Replace(sPriceUnit, "$2", Dictionary.gsTranslateUserLanguage(oClientInfo, oDynPosMember.sProp("Unit", ""), sLang)) + "</nobr>";
+                sValue = "<nobr>" + StringFunctions.Replace(sPriceUnit, "$2", Dictionary.gsTranslateUserLanguage(oClientInfo, oDynPosMember.get_sProp("Unit", ""), sLang)) + "</nobr>";
             }
-            cPriceUnit = oDynPosMember.cProp("PriceBasePrice", 0);
+            cPriceUnit = oDynPosMember.get_cProp("PriceBasePrice", 0);
             if (cPriceUnit != 0)
             {
                 if (sValue.bIsNotNullOrEmpty()) sValue = sValue + "<br>";
                 // A negative decimal count falls back to 2 decimals.
-                int lDecimals = oDynPosMember.lProp("PriceDecimals", 0);
+                int lDecimals = oDynPosMember.get_lProp("PriceDecimals", 0);
                 if (lDecimals < 0) lDecimals = 2;
                 string sPriceUnit = Dictionary.gsTranslateUserLanguage(oClientInfo, "Der Einzelpreis je $3 entspricht $1 $2", sLang);
                 sPriceUnit = StringFunctions.Replace(sPriceUnit, "$1", DataTypeFunctions.gsFormatNumber(cPriceUnit, lDecimals));
                 sPriceUnit = StringFunctions.Replace(sPriceUnit, "$2",
-                    DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + oDynOrderMember.sProp("CurrUnit", "").gs2Sql()));
+                    DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + oDynOrderMember.get_sProp("CurrUnit", "").gs2Sql()));
 
-                sValue += "<nobr>" + StringFunctions.Replace(sPriceUnit, "$3", Dictionary.gsTranslateUserLanguage(oClientInfo, oDynPosMember.sProp("PriceBaseUnit", ""), sLang)) + "</nobr>";
+                sValue += "<nobr>" + StringFunctions.Replace(sPriceUnit, "$3", Dictionary.gsTranslateUserLanguage(oClientInfo, oDynPosMember.get_sProp("PriceBaseUnit", ""), sLang)) + "</nobr>";
             }
 
             return sValue;
@@ -1150,11 +1151,11 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         /// </summary>
         private DateTime mdtGetOrderDate(DynamicObject oDynOrder)
         {
-            DateTime dDate = oDynOrder.dtProp("OrderDate", new DateTime(0));
+            DateTime dDate = oDynOrder.get_dtProp("OrderDate", new DateTime(0));
 
-            if (!dDate.gbDate())
+            if (!DataTypeFunctions.gbDate((object)dDate))
             {
-                dDate = oDynOrder.dtProp("BookingDate", new DateTime(0));
+                dDate = oDynOrder.get_dtProp("BookingDate", new DateTime(0));
             }
 
             return dDate;
@@ -1168,7 +1169,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         private string msGetPosStateQuantity(ClientInfo oClientInfo, SalesOrder oOrder, SalesOrderPos oPos, string sDataField)
         {
             string sValue = "";
-            int lMainPosID = oPos.oMember.lProp("MainPosID", 0);
+            int lMainPosID = oPos.oMember.get_lProp("MainPosID", 0);
             if (lMainPosID == 0)
                 return "";
             
@@ -1214,12 +1215,12 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                 // Non-zero values are converted into the position unit only when it differs from
                 // the base unit. cValue is passed both as the source and as the ref target. The
                 // number of decimals comes from QuantityDecimals.
-                if (oPos.oMember.sProp("Unit", "") != oPos.oMember.sProp("BaseUnit", ""))
+                if (oPos.oMember.get_sProp("Unit", "") != oPos.oMember.get_sProp("BaseUnit", ""))
                 {
                     BusinessTasks.Base.ProductUnits.ProductUnit.gbConvertToTargetUnit(oClientInfo, cValue,
-                        oPos.oMember.sProp("Unit", ""), oPos.oMember.lProp("ProductID", 0), ref cValue);
+                        oPos.oMember.get_sProp("Unit", ""), oPos.oMember.get_lProp("ProductID", 0), ref cValue);
                 }
-                sValue = DataTypeFunctions.gsFormatNumber(cValue, oPos.oMember.lProp("QuantityDecimals",0));
+                sValue = DataTypeFunctions.gsFormatNumber(cValue, oPos.oMember.get_lProp("QuantityDecimals",0));
             }
 
             return sValue;
@@ -1234,7 +1235,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             try
             {
                 SalesOrderPayment oPayment = oOrder.Payments.oDefaultPayment;
-                return DataMethods.gsGetDBValue(oClientInfo, "ConditionDesc", "tdPaymentConditions", "ConditionID=" + oPayment.oMember.lProp("PaymentCondition", 0).ToString());
+                return DataMethods.gsGetDBValue(oClientInfo, "ConditionDesc", "tdPaymentConditions", "ConditionID=" + oPayment.oMember.get_lProp("PaymentCondition", 0).ToString());
             }
             catch
             {
@@ -1244,7 +1245,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 
         private string msGetUStGParagraphText(ClientInfo oClientInfo, SalesOrder oOrder)
         {
-            int lTaxation=oOrder.oMember.lProp("Taxation", 0);
+            int lTaxation=oOrder.oMember.get_lProp("Taxation", 0);
             string sText = DataMethods.gsGetDBValue(oClientInfo, "PrintText", "tdTaxBusinessPartners",
                 "SalesTax=-1 And TaxID="+lTaxation.ToString());
             //-_TaxationEU_EU UGP. Paragraoh ist nicht in PrintText hinterlegt. Daher ist das default in GP EUTaxPrintText anzugeben.
@@ -1258,7 +1259,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             sText = StringFunctions.Replace(sText, "§", "&sect;");
             
             
-            sText = Dictionary.gsTranslateUserLanguage(oClientInfo, sText, oOrder.oMember.sProp("Language", ""));
+            sText = Dictionary.gsTranslateUserLanguage(oClientInfo, sText, oOrder.oMember.get_sProp("Language", ""));
 
             // Print texts of all tax keys on the order are appended, each on a new line after any
             // text already present.
@@ -1273,7 +1274,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         sText += "<br>";
                     }
 
-                    sText += Dictionary.gsTranslateUserLanguage(oClientInfo, sTaxText, oOrder.oMember.sProp("Language",""));
+                    sText += Dictionary.gsTranslateUserLanguage(oClientInfo, sTaxText, oOrder.oMember.get_sProp("Language",""));
                 }
             }
 
@@ -1289,40 +1290,40 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         /// </summary>
         private string msDeliveryWeekTextAuto(ClientInfo oClientInfo, SalesOrder oOrder, SalesOrderPos oPos, bool bUseOrderDeliveryDate)
         {
-            if (!oOrder.oMember.bProp("ShowDeliveryDate", false))
+            if (!oOrder.oMember.get_bProp("ShowDeliveryDate", false))
             {
                 return "";
             }
 
-            DateTime dDelivery = oPos.oMember.dtProp("DeliveryDate", new DateTime(0));
-            if (!dDelivery.gbDate())
+            DateTime dDelivery = oPos.oMember.get_dtProp("DeliveryDate", new DateTime(0));
+            if (!DataTypeFunctions.gbDate((object)dDelivery))
             {
                 return "";
             }
 
-            DateTime dBase = oOrder.oMember.dtProp("OrderDate", new DateTime(0));
+            DateTime dBase = oOrder.oMember.get_dtProp("OrderDate", new DateTime(0));
             if (bUseOrderDeliveryDate)
             {
-                DateTime dOrderDel = oOrder.oMember.dtProp("DeliveryDate", new DateTime(0));
-                if (dOrderDel.gbDate()) dBase = dOrderDel;
+                DateTime dOrderDel = oOrder.oMember.get_dtProp("DeliveryDate", new DateTime(0));
+                if (DataTypeFunctions.gbDate((object)dOrderDel)) dBase = dOrderDel;
             }
-            if (!dBase.gbDate())
+            if (!DataTypeFunctions.gbDate((object)dBase))
             {
-                dBase = oOrder.oMember.dtProp("BookingDate", new DateTime(0));
+                dBase = oOrder.oMember.get_dtProp("BookingDate", new DateTime(0));
             }
         
             // In week mode the two dates are compared as formatted week strings, so two days in
             // the same week count as equal and print nothing.
-            if (oOrder.oMember.bProp("ShowDeliveryWeek", false))
+            if (oOrder.oMember.get_bProp("ShowDeliveryWeek", false))
             {
-                string sValue = dDelivery.gsDateToWeek(4);
-                string sValue2 = dBase.gsDateToWeek(4);
+                string sValue = DataTypeFunctions.gsDateToWeek(dDelivery, 4);
+                string sValue2 = DataTypeFunctions.gsDateToWeek(dBase, 4);
                 if (sValue == sValue2)
                 {
                     return "";
                 }
                 else
-                    return Dictionary.gsTranslateUserLanguage(oClientInfo, "Lieferwoche", oOrder.oMember.sProp("Language", "")) + ": " + sValue;
+                    return Dictionary.gsTranslateUserLanguage(oClientInfo, "Lieferwoche", oOrder.oMember.get_sProp("Language", "")) + ": " + sValue;
             }
             else
             {
@@ -1331,7 +1332,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     return "";
                 }
                 else
-                    return Dictionary.gsTranslateUserLanguage(oClientInfo, "Liefertermin", oOrder.oMember.sProp("Language", "")) + ": " + dDelivery.ToShortDateString();
+                    return Dictionary.gsTranslateUserLanguage(oClientInfo, "Liefertermin", oOrder.oMember.get_sProp("Language", "")) + ": " + dDelivery.ToShortDateString();
             }
         }
 
@@ -1342,7 +1343,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         /// </summary>
         private void mReadNetWeight(ClientInfo oClientInfo, SalesOrder oOrder)
         {
-            if (oOrder.oMember.bProp("NetWeightSumCalc", false))
+            if (oOrder.oMember.get_bProp("NetWeightSumCalc", false))
                 return;           
 
             BusinessTasks.Sales.Orders.SalesOrderMethods.gbCalcOrderNetWeight(oClientInfo, oOrder);
@@ -1361,12 +1362,12 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             string sReturn = string.Empty;
             List<string> oList = new List<string>();
 
-            lProdID = oPos.oMember.lProp("ProductID", 0);
+            lProdID = oPos.oMember.get_lProp("ProductID", 0);
             sCountryGroup = DataMethods.gsGetDBValue(oClientInfo, "CountryGroup",
                             "tdCountries", "CountryID=" + sCountry.gs2Sql());
             foreach (SalesOrderPosVar oVar in oPos.Variants)
             {
-                lVariantID = oVar.oMember.lProp("VariantID", 0);
+                lVariantID = oVar.oMember.get_lProp("VariantID", 0);
                 sNumber = msGetDutyRateNumber(oClientInfo, sCountry, lProdID, lVariantID, sCountryGroup);
 
                 if (!oList.Contains(sNumber)) oList.Add(sNumber);

@@ -42,7 +42,9 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
             /// <summary>
             /// Position is a text
             /// </summary>
-            wfComponentPosText = 4
+            wfComponentPosText = 4,
+            // The names the production-order reports use (tdComponentPosTypes: 1 Components, 2 Products, 3 Workprocesses).
+            enumIn = wfComponentPosComponent, enumOut = wfComponentPosMaterial, wfEnumPosTypeProducts = wfComponentPosMaterial, enumInVorgang = wfComponentPosWorkProcess, wfECPT_Productions = wfComponentPosWorkProcess, wfEnumPosTypeWorkProcess = wfComponentPosWorkProcess, wfEnumPosTypeText = wfComponentPosText
         }
 
         /// <summary>

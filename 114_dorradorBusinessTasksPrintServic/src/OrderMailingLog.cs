@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.PrintServices.OrderMailing
       }
 
 
-      int lPageSize = Settings.glGetPageSize(oClientInfo,Sys.Main.PublicEnums.wfEnumPageSize.tdReceiptPrint);
+      int lPageSize = Settings.glGetPageSize(oClientInfo,Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
       // The order here must match the CASE below: index 0 is sales (3000) and index 1 is purchase
       // (4000).
       string[] aOrderTypeStrings = { "Verkauf", "Einkauf" };
@@ -115,7 +115,7 @@ namespace dorrador.BusinessTasks.PrintServices.OrderMailing
 
       if (lCount>0)
       {
-        int lPageSize = Settings.glGetPageSize(oClientInfo,Sys.Main.PublicEnums.wfEnumPageSize.tdReceiptPrint);
+        int lPageSize = Settings.glGetPageSize(oClientInfo,Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
         // Ceiling division without floating point: 45 rows at a page size of 20 give ((45-1)/20)+1
         // = 3 pages. The count > 0 guard returns 0 pages for an empty log, and the page size must
         // not be zero.

@@ -1,5 +1,4 @@
 using dorrador.Sys.Data;
-using dorrador.Sys.Reporting;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Base.MailTools;
 
@@ -70,7 +69,7 @@ namespace dorrador.BusinessTasks.PrintServices.OrderMailing
       
       // Sales orders delegate the lookup to MailTools, which receives the ref arguments and may
       // update them. Every other entity ID is treated as a purchase order.
-      if (lEntityID == (int)PublicEnums.wfEnumEntities.tdSalesOrder)
+      if (lEntityID == 3000)
       {
         MailTools.gbGetSalesOrderReceiverEMail(oClientInfo,
                                                lOrderID,

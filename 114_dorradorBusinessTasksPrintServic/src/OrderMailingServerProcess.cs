@@ -292,7 +292,7 @@ namespace dorrador.BusinessTasks.PrintServices.OrderMailing
                             if (lMailTemplateID > 0)
                                 oMailTemplateData = Base.MailTools.MailTools.goMailTemplateData(oClientInfo, lMailTemplateID, sLanguage);
                             else 
-                                oMailTemplateData = Base.MailTools.MailTools.goMailTemplateData(oClientInfo, sEntityName, sLanguage);
+                                oMailTemplateData = Base.MailTools.MailTools.goMailTemplateData(oClientInfo, sEntityName, sLanguage, "");
                         }
                         else
                         {
@@ -520,11 +520,11 @@ namespace dorrador.BusinessTasks.PrintServices.OrderMailing
                 sEntityName = "Purchase";
             
             if(GeneralProperties.gbGetGeneralProperty(oClientInfo, "OrderMailingUseEMailDefForms", false))
-                sFormsToPrint = ToolFunctions.gsGetFormsToPrint(oClientInfo, lOrderID.ToString(), sEntityName, false, ToolFunctions.wfEnumPrintFormTypes.eFree, true);
+                sFormsToPrint = ToolFunctions.gsGetFormsToPrint(oClientInfo, lOrderID.ToString(), sEntityName, false, ToolFunctions.wfEnumPrintFormTypes.EMailDef, true);
             if (sFormsToPrint.bIsNullOrEmpty())
-                sFormsToPrint = ToolFunctions.gsGetFormsToPrint(oClientInfo, lOrderID.ToString(), sEntityName, false, ToolFunctions.wfEnumPrintFormTypes.eMail, true);
+                sFormsToPrint = ToolFunctions.gsGetFormsToPrint(oClientInfo, lOrderID.ToString(), sEntityName, false, ToolFunctions.wfEnumPrintFormTypes.EMailAsPDF, true);
             if (sFormsToPrint.bIsNullOrEmpty())
-                sFormsToPrint = ToolFunctions.gsGetFormsToPrint(oClientInfo, lOrderID.ToString(), sEntityName, false, ToolFunctions.wfEnumPrintFormTypes.ePrint, true);
+                sFormsToPrint = ToolFunctions.gsGetFormsToPrint(oClientInfo, lOrderID.ToString(), sEntityName, false, ToolFunctions.wfEnumPrintFormTypes.DirectOrServer, true);
             
             return sFormsToPrint;
         }

@@ -3,6 +3,7 @@ using dorrador.FrontendApp.ShopConnectorMagento.V2_3.Entities.Category;
 using dorrador.FrontendApp.ShopConnectorMagento.V2_3.ErrorHandling;
 using dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using RestSharp;

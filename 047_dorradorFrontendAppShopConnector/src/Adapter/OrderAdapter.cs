@@ -3,6 +3,7 @@ using dorrador.FrontendApp.ShopConnectorMagento.V2_3.Entities.Order;
 using dorrador.FrontendApp.ShopConnectorMagento.V2_3.Entities.Tools;
 using dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource;
 using dorrador.Sys.Data;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Newtonsoft.Json;

@@ -4,6 +4,8 @@ using dorrador.FrontendApp.ShopConnectorMagento.V2_3.Entities.Tools;
 using dorrador.FrontendApp.ShopConnectorMagento.V2_3.Helper;
 using dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource;
 using dorrador.Sys.Data;
+using Extensions = dorrador.Sys.Data.Extensions;
+using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using RestSharp;
@@ -329,7 +331,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             data.set_Prop("Product", oProduct);
             SysEvents.gbRaiseAfterEventObject(oClientInfo, "ShopConnectorMagentoProductAdapter", "GetProductVariantPrices", "", data);
 
-            basePrice = data.get_cProp("BasePrice", 0);
+            basePrice = data["BasePrice", 0];
             prices = (List<TierPrice>)data.get_oProp("Prices", null);
             oProduct = (Product)data.get_oProp("Product", null);
 
@@ -936,7 +938,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             // step fails on a null reference.
             SysEvents.gbRaiseAfterEventObject(oClientInfo, "ShopConnectorMagentoProductAdapter", "GetProductPrices", "", data);
 
-            basePrice = data.get_cProp("BasePrice", 0);
+            basePrice = data["BasePrice", 0];
             prices = (List<TierPrice>)data.get_oProp("Prices", null);
             oProduct = (Product)data.get_oProp("Product", null);
 

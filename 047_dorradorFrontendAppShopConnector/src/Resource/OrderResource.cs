@@ -26,14 +26,14 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
         public Entities.Order.Order GetOne(int id, string storeViewCode = null)
         {
             string content = null;
-            return GetOne(id, ref content);
+            return GetOne(id, out content);
         }
 
         /// <summary>
         /// content receives the raw body even on failure, so callers can inspect what the server
         /// sent.
         /// </summary>
-        public Entities.Order.Order GetOne(int id, ref string content)
+        public Entities.Order.Order GetOne(int id, out string content)
         {
             RestSharp.RestRequest request = new RestSharp.RestRequest($"{"V1/orders/" + string.Format("{0}", id)}", RestSharp.Method.GET);
             request.AddHeader("Content-Type", "application/json; charset=utf-8");
