@@ -3197,6 +3197,39 @@ INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID,
   ComponentPosUnit, ComponentBaseQuantity) VALUES (942101, 9421, 1, 938101, 2, 9382, 30, 'Stk', 3) ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
+-- 140 BusinessTasks.Sales.BlanketOrders: the blanket order (type 5) with its products (their
+-- initial order position) and call-off lines; a call-off becomes an order of type 2
+-- (SalesBlanketOrders_OrderTypeOrder unset), saved as a draft. The handlers of the sales order's
+-- save (acting only where the edition holds WWS512) and delete, and the two reports by their
+-- reporting names.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdBlanketOrders (BlanketOrderID integer PRIMARY KEY, CustomerID integer NOT NULL DEFAULT 0,
+  SalesOrderID integer NOT NULL DEFAULT 0, BlanketOrderNumber varchar(50), BlanketOrderDesc varchar(255), CreationDate timestamp,
+  CreationUser varchar(50), OrderDateFrom timestamp, OrderDateTo timestamp);
+CREATE TABLE IF NOT EXISTS tdBlanketOrderProducts (BlanketOrderProductID integer PRIMARY KEY, BlanketOrderID integer NOT NULL DEFAULT 0,
+  ProductID integer NOT NULL DEFAULT 0, InitialSalesOrderPosID integer NOT NULL DEFAULT 0, UseNewPrice smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBlanketOrderProductPos (ProductPosID integer PRIMARY KEY, BlanketOrderProductID integer NOT NULL DEFAULT 0,
+  BlanketOrderID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, DeliveryDate timestamp, MainPosID integer,
+  SalesOrderPosIDOrder integer, SalesOrderPosIDDelivery integer, ProductPosSource integer NOT NULL DEFAULT 0, TextDesc varchar(255));
+-- The blanket order books its ordered quantity (State1), from which the call-offs are taken.
+INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, IsBlanketOrder, StateOutput)
+  VALUES (5, 'Rahmenauftrag', 'RA', 'SalesOrder', -1, 1) ON CONFLICT (OrderType) DO NOTHING;
+-- The position's base unit, which a call-off compares with its unit.
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS BaseUnit varchar(50);
+-- What the delete of a sales order checks first: the number range's delete rule, a linked time billing.
+ALTER TABLE tdOrderNumberRanges ADD COLUMN IF NOT EXISTS DeleteOrderMethod integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdHRMOrders (OrderID integer);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('SalesOrder', 'Save', 1, 1, 4, 'dorrador.BusinessTasks.Sales.BlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders.SaveSalesOrder'),
+  ('SalesOrder', 'Save', 2, 1, 4, 'dorrador.BusinessTasks.Sales.BlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders.SaveSalesOrder'),
+  ('SalesOrder', 'Delete', 1, 1, 4, 'dorrador.BusinessTasks.Sales.BlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders.DeleteSalesOrder'),
+  ('SalesOrder', 'Delete', 2, 1, 4, 'dorrador.BusinessTasks.Sales.BlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders.DeleteSalesOrder');
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('SalesBlanketOrder', 'dorrador.BusinessTasks.Sales.BlanketOrders', 'RptBlanketOrder', 'dorrador.BusinessTasks.Sales.BlanketOrders.RptBlanketOrder'),
+  ('SalesOpenBlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders', 'RptOpenBlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders.RptOpenBlanketOrders')
+  ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
 -- 047 FrontendApp.ShopConnectorMagento.V2_3 (and the shop-connector framework it calls): the
 -- connector tables (tdSC*), the log, a test shop 947 (its APIURL is set to the stand-in
 -- stubs/MagentoServer by the test), its product profile 947 exporting product 9471 at the
@@ -3307,6 +3340,63 @@ INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, ActionID, ActionText,
     (660102, 1, 1, 0, 'Bezeichnung', 'ColWidth:100;RowHeight:0,5;'), (660102, 2, 1, 101, '$NAME1$', 'ColWidth:100;RowHeight:0,5;')) v(a, b, c, d, e, f)
   WHERE NOT EXISTS (SELECT 1 FROM tdPrintFormsMemberContent WHERE MemberID IN (660101, 660102));
 
+-- ---------------------------------------------------------------------------------------------
+-- 141 BusinessTasks.Sales.CollInvoices: collective-invoice batches (their source orders, the
+-- marks, the invoices made) and collective-delivery batches; the collective invoice is order
+-- type 12 (SalesCollInvoices_OrderType unset). The batch creation of collective delivery notes
+-- runs as a server process (sParams: BatchID;order type of the notes;print on batch;stock only).
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdCollectiveInvoiceBatches (BatchID integer PRIMARY KEY, UserName varchar(50), CreationDate timestamp,
+  DivisionNr integer NOT NULL DEFAULT 0, BatchDesc varchar(255), ProcessDate timestamp);
+CREATE TABLE IF NOT EXISTS tdCollectiveInvoiceSources (BatchID integer, OrderID integer, CreateCollectiveInvoice smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCollectiveInvoiceResults (BatchID integer, OrderID integer);
+CREATE TABLE IF NOT EXISTS tdCollectiveInvoiceExcludePos (BatchID integer, OrderPosID integer);
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS NoCollectiveInvoices smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CollectiveInvoiceTypeOrder varchar(50), ADD COLUMN IF NOT EXISTS ContactID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Completed smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdCollectiveDeliveryBatches (BatchID integer PRIMARY KEY, BatchDesc varchar(255), UserName varchar(50),
+  DivisionNr integer NOT NULL DEFAULT 0, CreationDate timestamp, DeliveryDate timestamp);
+CREATE TABLE IF NOT EXISTS tdCollectiveDeliveryBatchPos (BatchPosID integer PRIMARY KEY, BatchID integer, CustomerID integer, OrderID integer,
+  OrderPosID integer, ProductID integer, MainVariantID integer NOT NULL DEFAULT 0, OrderedQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  DeliveredQuantity numeric(19,4) NOT NULL DEFAULT 0, OpenQuantity numeric(19,4) NOT NULL DEFAULT 0, StockQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  IncludePos smallint NOT NULL DEFAULT 0, OpenCreditLimit numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCollectiveDeliveryBatchResults (BatchID integer, OrderID integer, ErrorMessage text, OrderProcessed smallint NOT NULL DEFAULT 0);
+-- A delivery note books the delivered quantity (State2) of its main positions; the collective
+-- invoice takes what is delivered and not yet invoiced (State2 in, State3 out).
+INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, Fincancials, StateInput, StateOutput)
+  VALUES (12, 'Sammelrechnung', 'SR', 'SalesInvoice', 1, 2, 4) ON CONFLICT (OrderType) DO NOTHING;
+UPDATE tdSalesOrderTypes SET StateOutput = 2 WHERE OrderType = 3;
+ALTER TABLE tdOrderTypeContacts ADD COLUMN IF NOT EXISTS DeleteContact smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TransferContact smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdSalesOrderTypeTypes (TypeOut integer, TypeIn integer, QuantityMult integer NOT NULL DEFAULT 1);
+ALTER TABLE tdProductPlanning ADD COLUMN IF NOT EXISTS IsConfirmed smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS MainPosQuantity numeric(19,4) NOT NULL DEFAULT 0;
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('SalesColDeliveries', 'dorrador.BusinessTasks.Sales.CollInvoices', 'dorrador.BusinessTasks.Sales.CollInvoices.ColDeliveriesProcess', 50) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 135 BusinessTasks.Reporting.SalesHistory: the sales-history card reports by their reporting
+-- names; the history columns the document card (CustomerOrders) shows, and one delivery note of
+-- customer 13501 in the history.
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('CustomerOrders', 'dorrador.BusinessTasks.Reporting.SalesHistory', 'CustomerOrders', 'dorrador.BusinessTasks.Reporting.SalesHistory.CustomerOrders'),
+  ('CustomerProducts', 'dorrador.BusinessTasks.Reporting.SalesHistory', 'CustomerProducts', 'dorrador.BusinessTasks.Reporting.SalesHistory.CustomerProducts'),
+  ('SalesProducts', 'dorrador.BusinessTasks.Reporting.SalesHistory', 'Products', 'dorrador.BusinessTasks.Reporting.SalesHistory.Products'),
+  ('PosHistory', 'dorrador.BusinessTasks.Reporting.SalesHistory', 'PosHistory', 'dorrador.BusinessTasks.Reporting.SalesHistory.PosHistory'),
+  ('Deliveries', 'dorrador.BusinessTasks.Reporting.SalesHistory', 'Deliveries', 'dorrador.BusinessTasks.Reporting.SalesHistory.Deliveries'),
+  ('SalesCharges', 'dorrador.BusinessTasks.Reporting.SalesHistory', 'Charges', 'dorrador.BusinessTasks.Reporting.SalesHistory.Charges'),
+  ('SalesSerialNumbers', 'dorrador.BusinessTasks.Reporting.SalesHistory', 'SerialNumbers', 'dorrador.BusinessTasks.Reporting.SalesHistory.SerialNumbers'),
+  ('ProspectOffers', 'dorrador.BusinessTasks.Reporting.SalesHistory', 'ProspectOffers', 'dorrador.BusinessTasks.Reporting.SalesHistory.ProspectOffers')
+  ON CONFLICT DO NOTHING;
+ALTER TABLE tdStatSalesOrderHistory ADD COLUMN IF NOT EXISTS PriceType integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS InternalSum numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProjectNumber varchar(50);
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS ReferenceText varchar(255), ADD COLUMN IF NOT EXISTS ReferenceOrderNumber varchar(50),
+  ADD COLUMN IF NOT EXISTS MainReferenceNumber varchar(50), ADD COLUMN IF NOT EXISTS SalesOrderGroup varchar(50),
+  ADD COLUMN IF NOT EXISTS WeightSum numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdSalesOrderGroups (SalesOrderGroupName varchar(50) PRIMARY KEY, SalesOrderGroupDesc varchar(255));
+INSERT INTO tdStatSalesOrderHistory (OrderID, OrderNumber, OrderType, CustomerID, ProjectID, SalesDate, SalesPeriod, DivisionNr, OrderSum, TaxSum,
+  CurrencyUnit, InternalSum) SELECT 13501, 'LS-13501', 3, 13501, 0, '2026-03-02', 1003, 1, 100, 19, 'EUR', 100
+  WHERE NOT EXISTS (SELECT 1 FROM tdStatSalesOrderHistory WHERE OrderID = 13501);
 -- 035 BusinessTasks.Base.MailProvider.Ews: the folders it makes for an Exchange mailbox carry a description.
 ALTER TABLE tdMailFolders ADD COLUMN IF NOT EXISTS MailFolderDesc varchar(255);
 -- left-out files (031 ProductAvailability): content 3102 shows the stock state of the product in
@@ -3352,3 +3442,4 @@ ALTER TABLE tdComponentPosTypes ADD COLUMN IF NOT EXISTS TreeIconPath varchar(25
 INSERT INTO tdAddresses (AddressID, Name1, EMail) VALUES (11401, 'Druckerei Beispiel', 'einkauf@druckerei.example') ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, AddressID, CurrUnit)
   VALUES (11401, 'AB-11401', 2, 9470, 11401, 'EUR') ON CONFLICT DO NOTHING;
+

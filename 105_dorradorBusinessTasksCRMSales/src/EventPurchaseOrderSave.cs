@@ -2,6 +2,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using System;
+using dorrador.BusinessTasks.Purchase.Orders;
 
 namespace dorrador.BusinessTasks.CRM.Sales
 {

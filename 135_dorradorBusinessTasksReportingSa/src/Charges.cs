@@ -4,7 +4,6 @@ using System.Data.SqlClient;
 using dorrador.Sys;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
-using dorrador.Sys.Numerical;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
@@ -13,7 +12,6 @@ using System.Text.RegularExpressions;
 using static dorrador.Sys.Main.PublicEnums;
 using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 using static dorrador.Sys.Data.PublicEnums;
-using static dorrador.Sys.Permissions.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.SalesHistory
 {

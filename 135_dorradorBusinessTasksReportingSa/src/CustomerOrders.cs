@@ -3,15 +3,12 @@ using System.Text.RegularExpressions;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.DataFormatProvider;
 using dorrador.Sys.Main;
-using dorrador.Sys.Numerical;
 using dorrador.Sys.Permissions;
 using dorrador.Sys.Tools;
 using dorrador.Sys.Xml;
 using static dorrador.Sys.Main.PublicEnums;
 using static dorrador.Sys.Data.PublicEnums;
-using static dorrador.Sys.Permissions.PublicEnums;
 using static dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums;
 
 namespace dorrador.BusinessTasks.Reporting.SalesHistory

@@ -277,7 +277,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
             string cFilterAttr;
             cFilterAttr = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "AttributeClause", "");
             if(cFilterAttr.bIsNotNullOrEmpty()) {
-                cFilterAttr = cFilterAttr.Replace("tdProducts.", "p.", false);
+                cFilterAttr = dorrador.Sys.Tools.StringFunctions.Replace(cFilterAttr, "tdProducts.", "p.", false);
                 sClause = sClause.gsClauseAnd(cFilterAttr);
             }
             cFilterAttr = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtPosDesc", "");
@@ -285,7 +285,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
                 cFilterAttr = dorrador.Sys.Tools.StringFunctions.Replace(cFilterAttr, "*", "%", true);
                 if(cFilterAttr.Left(1) != "%")
                     cFilterAttr = "%" + cFilterAttr;
-                if(cFilterAttr.Right(1) != "%")
+                if(dorrador.Sys.Tools.StringFunctions.Right(cFilterAttr, 1) != "%")
                     cFilterAttr = cFilterAttr + "%";
                 if(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkUsePosDesc", "").bIsNotNullOrEmpty())
                     sClause = sClause.gsClauseAnd("hp.PosDesc like " + cFilterAttr.gs2Sql());
@@ -294,7 +294,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
             }
             string sPermissionClause = Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Products", "");
             if(sPermissionClause.bIsNotNullOrEmpty()) {
-                sPermissionClause = sPermissionClause.Replace("tdProducts.", "p.", false);
+                sPermissionClause = dorrador.Sys.Tools.StringFunctions.Replace(sPermissionClause, "tdProducts.", "p.", false);
                 sClause = Sys.Data.DataTools.gsClauseAnd(sClause, sPermissionClause);
             }
 

@@ -11,7 +11,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
 
     using dorrador.BusinessTasks.Sales.Orders;
     using dorrador.BusinessTasks.PrintServices;
-    using PublicEnums = dorrador.Sys.Data.PublicEnums;
+    using PublicEnums = dorrador.BusinessTasks.Sales.Orders.PublicEnums;
 
     #endregion
     public class ColDeliveriesProcess : IServerProcess
@@ -189,8 +189,8 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                         // A percentage discount follows the deletion of the position directly
                         // before it, so a discount does not survive alone once its base position
                         // is dropped.
-                        if (loopPos.oMember.get_lProp("PosType", 0) == (int)PublicEnums.wfEnumSalesOrderPosTypes.Discount &&
-                            loopPos.oMember.get_lProp("DiscountCalcType", 0) == (int)PublicEnums.wfEnumDiscountCalcTypes.Percent)
+                        if (loopPos.oMember.get_lProp("PosType", 0) == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeDiscount &&
+                            loopPos.oMember.get_lProp("DiscountCalcType", 0) == (int)PublicEnums.wfEnumSalesPosDiscountCalcType.wfSalesPosDiscountCalcTypeRefPos)
                         {
                             if (oLastPos is not null)
                             {
@@ -204,7 +204,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                 }
 
                 // Set-part origin positions are always kept, whatever the selection says.
-                if ((loopPos.oMember.get_lProp("PositionFlags", 0) & (int)PublicEnums.wfEnumPositionFlags.SetpartOrigin) != 0)
+                if ((loopPos.oMember.get_lProp("PositionFlags", 0) & (int)PublicEnums.wfEnumPositionFlags.wfPositionFlagSetpartOrigin) != 0)
                     lReferencePosID = 0;
 
                 if (lReferencePosID != 0)
@@ -261,11 +261,11 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
 
                 if (bKeep0Pos)
                 {
-                    SalesOrderTools.gbFilterPositionsByStock(oClientInfo, oNewOrder, SalesOrderTools.wfEnumPositionFilterMethod.NotOK);
+                    SalesOrderTools.gbFilterPositionsByStock(oClientInfo, oNewOrder, SalesOrderTools.wfEnumPositionFilterMethod.wfPartQuantityKeep0);
                 }
                 else
                 {
-                    SalesOrderTools.gbFilterPositionsByStock(oClientInfo, oNewOrder, SalesOrderTools.wfEnumPositionFilterMethod.All);
+                    SalesOrderTools.gbFilterPositionsByStock(oClientInfo, oNewOrder, SalesOrderTools.wfEnumPositionFilterMethod.wfPartQuantity);
                 }
             }
 
@@ -384,7 +384,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
             bool bUseOptionalForms = GeneralProperties.gbGetGeneralProperty(oClientInfo, "ColDeliveriesWithOptionalForms", false, 0, 0);
             string sForms;
 
-            sForms = ToolFunctions.gsGetFormsToPrint(oClientInfo, sOrderID, "Sales", bUseOptionalForms, ToolFunctions.wfEnumPrintFormTypes.Document, true);
+            sForms = ToolFunctions.gsGetFormsToPrint(oClientInfo, sOrderID, "Sales", bUseOptionalForms, ToolFunctions.wfEnumPrintFormTypes.DirectOrServer, true);
 
             string[] sFormIDArray;
 

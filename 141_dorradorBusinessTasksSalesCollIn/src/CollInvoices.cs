@@ -1200,7 +1200,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
 
             //-%U_FormList OrderType`Sales`NoDouble`LanguageSpecific`
             sFormIDs = ToolFunctions.gsGetFormsToPrint(oClientInfo, lOrderID.gsCStr(),
-                "Sales",false, ToolFunctions.wfEnumPrintFormTypes.wfPrt_Invoice, true);
+                "Sales",false, ToolFunctions.wfEnumPrintFormTypes.DirectOrServer, true);
             //-%E_FormList%
             if (sFormIDs.bIsNotNullOrEmpty())
                 sFormID = sFormIDs.gsCStr();

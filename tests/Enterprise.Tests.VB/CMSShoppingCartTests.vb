@@ -22,14 +22,15 @@ Public Class CMSShoppingCartTests
         oInfo.oCMSInfos.Prop("AccountType") = 1000
         oInfo.oCMSInfos.Prop("AccountID") = 9470
         oInfo.oCMSInfos.Prop("Global_CustomerID") = 9470
-        Dim lBefore = DataMethods.glGetDBValue(oClientInfo, "MAX(OrderID)", "tdSalesOrders", "")
+        Dim lBefore = DataMethods.glGetDBValue(oClientInfo, "MaxRecordID", "tsRecordIDs", "TableName='tdSalesOrders'")
 
         mPost(oInfo, 29, "FormSiteTypeClass17", "29", "cmdShoppingCartAdd", "OK", "txtCartQuantityAdd9471_0", "3")
         Assert.Equal(1, dorrador.BusinessTasks.CMS.CMSShoppingCart.ShoppingCartFunctions.glGetPositions(oClientInfo))
 
         mPost(oInfo, 291, "FormSiteTypeClass20", "291", "cmdShoppingCartCreateOrder", "OK")
-        Dim lOrderID = DataMethods.glGetDBValue(oClientInfo, "MAX(OrderID)", "tdSalesOrders", "CustomerID=9470")
+        Dim lOrderID = DataMethods.glGetDBValue(oClientInfo, "MaxRecordID", "tsRecordIDs", "TableName='tdSalesOrders'")
         Assert.True(lOrderID > lBefore, oClientInfo.oErrors.sErrText())
+        Assert.Equal(9470, DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdSalesOrders", "OrderID=" & lOrderID))
         Assert.Equal(3D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" & lOrderID & " AND ProductID=9471"))
     End Sub
 End Class

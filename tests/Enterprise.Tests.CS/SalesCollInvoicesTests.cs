@@ -1,0 +1,58 @@
+using static TestSession;
+using dorrador.BusinessTasks.Sales.CollInvoices;
+using dorrador.BusinessTasks.Sales.Orders;
+using dorrador.Sys.Data;
+using Xunit;
+
+// 141 collective invoices: the marked orders of a batch become one invoice per customer
+// (order type 12; db/schema.sql, section 141).
+public class SalesCollInvoicesTests
+{
+    static int glNewDelivery(ClientInfo oClientInfo, decimal cQuantity)
+    {
+        SalesOrder oOrder = SalesOrderMethods2.goCreateSalesOrder(oClientInfo, 3, "", 9470);
+        oOrder.oMember.set_Prop("DeliveryDate", System.DateTime.Today);
+        var oPos = new SalesOrderPos();
+        Assert.True(oPos.gbNew(oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct));
+        Assert.True(SalesOrderPosMethods.gbSetProduct(oClientInfo, oOrder, oPos, 9471, true));
+        oPos.oMember.set_Prop("Quantity", cQuantity);
+        oOrder.Positions.bAdd(oPos, -1);
+        Assert.True(SalesOrderMethods.gbRecalcOrder(oClientInfo, oOrder));
+        int lOrderID = SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, true);
+        Assert.True(lOrderID > 0, oClientInfo.oErrors.sErrText() + oOrder.oMember.get_sProp("Message", ""));
+        return lOrderID;
+    }
+
+    [Fact]
+    public void TwoDeliveryNotesOfOneCustomerBecomeOneCollectiveInvoice()
+    {
+        var oClientInfo = goSession();
+        // The seeded tax matrix row of customer and product, as SalesOrdersTests sets it.
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTaxMatrix (TaxProduct,TaxBusinessPartner,SalesTax,TaxGroup,TaxGroupThreshold) " +
+            "SELECT 1,1,-1,1,1 WHERE NOT EXISTS (SELECT 1 FROM tdTaxMatrix WHERE TaxProduct=1 AND TaxBusinessPartner=1 AND SalesTax=-1)");
+        int lDelivery1 = glNewDelivery(oClientInfo, 2);
+        int lDelivery2 = glNewDelivery(oClientInfo, 3);
+
+        // The batch with its two source orders, as the batch dialog leaves it.
+        int lBatchID = RecordID.glGetNextRecordID(oClientInfo, "tdCollectiveInvoiceBatches");
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdCollectiveInvoiceBatches (BatchID, UserName) VALUES (@ID, 'ADM')", new QueryParams("ID", lBatchID));
+        foreach (int lOrderID in new[] { lDelivery1, lDelivery2 })
+        {
+            var oParams = new QueryParams("ID", lBatchID);
+            oParams.AddParam("OrderID", lOrderID);
+            DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdCollectiveInvoiceSources (BatchID, OrderID) VALUES (@ID, @OrderID)", oParams);
+        }
+
+        Assert.True(CollInvoices.gbCreateCollectiveInvoices(oClientInfo, lBatchID.ToString(), lDelivery1 + ";" + lDelivery2, "<Params></Params>"),
+            oClientInfo.oErrors.sErrText());
+        int lInvoiceID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdCollectiveInvoiceResults", "BatchID=" + lBatchID);
+        Assert.True(lInvoiceID > 0, oClientInfo.oErrors.sErrText());
+        Assert.Equal(12, DataMethods.glGetDBValue(oClientInfo, "OrderType", "tdSalesOrders", "OrderID=" + lInvoiceID));
+        Assert.Equal(9470, DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdSalesOrders", "OrderID=" + lInvoiceID));
+        // One position for each note's line, with its quantity.
+        Assert.Equal(5m, DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdSalesOrderPos", "OrderID=" + lInvoiceID + " AND PosType=1"));
+        Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdSalesOrderPos", "OrderID=" + lInvoiceID + " AND PosType=1"));
+        // The batch is closed: its source rows are gone.
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "OrderID", "tdCollectiveInvoiceSources", "BatchID=" + lBatchID));
+    }
+}
