@@ -3443,3 +3443,52 @@ INSERT INTO tdAddresses (AddressID, Name1, EMail) VALUES (11401, 'Druckerei Beis
 INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, AddressID, CurrUnit)
   VALUES (11401, 'AB-11401', 2, 9470, 11401, 'EUR') ON CONFLICT DO NOTHING;
 
+-- ---------------------------------------------------------------------------------------------
+-- 106 BusinessTasks.Accounting.DatevOnline: the transfer rows and technical log of the DATEV
+-- online client, the columns it stamps on orders and booking positions. The general property
+-- DATEVOnline_URL (unset here) points the client at a stand-in of the DATEV hosts.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdDATEVTechnicalLog (Date timestamp, UserName varchar(50), DivisionNr integer, Type integer,
+  StatusCode integer, Description varchar(255), Message text);
+CREATE TABLE IF NOT EXISTS tdDATEVAccountingTransfer (Id integer PRIMARY KEY, ClientID varchar(36), UserID varchar(50),
+  FileID integer, FileSize integer, TransferDate timestamp, DATEVJobId varchar(36), JobStatus integer, StatusDesc text);
+CREATE TABLE IF NOT EXISTS tdDATEVOrderTransfer (Id integer PRIMARY KEY, ClientID varchar(36), UserID varchar(50),
+  OrderID integer, OrderType integer, TransferDate timestamp, DATEVTransferDate timestamp, Status integer,
+  FileSize integer, StatusDesc varchar(255));
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS DATEVInvoice varchar(36);
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS DATEVTransferDate timestamp;
+ALTER TABLE tdPurchaseOrders ADD COLUMN IF NOT EXISTS DATEVInvoice varchar(36);
+ALTER TABLE tdPurchaseOrders ADD COLUMN IF NOT EXISTS DATEVTransferDate timestamp;
+ALTER TABLE tdBookingSessionPos ADD COLUMN IF NOT EXISTS DATEVInvoice varchar(36);
+ALTER TABLE tdBookingSessionPos ADD COLUMN IF NOT EXISTS DATEVTransferDate timestamp;
+ALTER TABLE tdBookingSessionPos ADD COLUMN IF NOT EXISTS ReferenceEntityID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdBookingSessionPos ADD COLUMN IF NOT EXISTS ReferenceRecordID integer NOT NULL DEFAULT 0;
+-- What the receipt's JSON reads of the point of sale (card terminal, amount given) and the
+-- payment condition (terminal transmission).
+ALTER TABLE tdPOSPointOfSales ADD COLUMN IF NOT EXISTS CardPaymentSystem integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS URLPaymentRouter varchar(255), ADD COLUMN IF NOT EXISTS PaymentRouterVersion integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS POSPaymentGivenRequired smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdPaymentConditions ADD COLUMN IF NOT EXISTS POSTerminalTransmission smallint NOT NULL DEFAULT 0;
+-- The till's movements (sales receipts, paying in and out, open-item payments) and closings that
+-- the cash reports read; the cash reports by their reporting names.
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS EmployeeID integer;
+CREATE TABLE IF NOT EXISTS tdPOSPayingInOutTypes (PayingInOutTypeID integer PRIMARY KEY, PayingInOutTypeDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdPOSPayingInOut (PayingInOutID integer PRIMARY KEY, PointOfSaleID integer NOT NULL DEFAULT 0,
+  CreationDate timestamp, IsPayingOut smallint NOT NULL DEFAULT 0, PayingInOutTypeID integer, ManualDescription varchar(255),
+  Amount numeric(19,4) NOT NULL DEFAULT 0, CurrUnit varchar(10), EmployeeID integer, BookingSessionPosID integer);
+CREATE TABLE IF NOT EXISTS tdPOSOpenItemPayments (OpenItemID integer NOT NULL, PointOfSaleID integer NOT NULL DEFAULT 0,
+  PaymentDate timestamp, AmountPayed numeric(19,4) NOT NULL DEFAULT 0, CurrUnit varchar(10), PaymentConditionID integer,
+  EmployeeID integer, IsPaymentComplete smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPOSClose (CloseID integer PRIMARY KEY, PointOfSaleID integer NOT NULL DEFAULT 0, CloseDate timestamp,
+  EmployeeID integer);
+CREATE TABLE IF NOT EXISTS tdPOSCloseSalesOrders (CloseID integer NOT NULL, OrderID integer NOT NULL);
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('POSClose', 'dorrador.BusinessTasks.Sales.POS', 'ClosePOSReport', 'dorrador.BusinessTasks.Sales.POS.ClosePOSReport'),
+  ('POSMovements', 'dorrador.BusinessTasks.Sales.POS', 'MovementsReport', 'dorrador.BusinessTasks.Sales.POS.MovementsReport'),
+  ('POSPayingInOut', 'dorrador.BusinessTasks.Sales.POS', 'PayingInOutReport', 'dorrador.BusinessTasks.Sales.POS.PayingInOutReport'),
+  ('POSSalesTurnoverByTaxRates', 'dorrador.BusinessTasks.Sales.POS', 'SalesTurnoverByTaxRates', 'dorrador.BusinessTasks.Sales.POS.SalesTurnoverByTaxRates')
+ON CONFLICT DO NOTHING;
+-- A payment's condition and sum under the names the order's payments carry them.
+ALTER TABLE tdSalesOrderPayments ADD COLUMN IF NOT EXISTS PaymentCondition integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PaymentSum numeric(19,4) NOT NULL DEFAULT 0;
+

@@ -28,6 +28,7 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
 
         private string _sDiscoveryServer;
         private string _sResourceServer;
+        private string _sApiServer = "https://api.datev.de/";
         ClientInfo _oClientInfo;
 
         string _authorization_endpoint;
@@ -74,16 +75,26 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
 
             _oClientInfo = oClientInfo;
 
+            // A configured URL (general property DATEVOnline_URL) stands for the DATEV hosts:
+            // login (openid/), api (token, userinfo, revoke, certs) and accounting-{api} ({api}/platform/).
+            string sURL = GeneralProperties.gsGetGeneralProperty(_oClientInfo, "DATEVOnline_URL");
+            if (!string.IsNullOrEmpty(sURL))
+            {
+                _sApiServer = sURL;
+                _sDiscoveryServer = sURL + "openid/";
+                _sResourceServer = sURL + "{0}/platform/";
+            }
+
             // The client id and secret are read per division. Empty values fall back to the
             // defaults in the resources.
             _clientId = DataMethods.gsGetDBValue(_oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='Client' AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString(), "");
-            if (string.IsNullOrEmpty(_clientId)) _clientId = Resources.ResourceManager.GetString("ClientId");
+            if (string.IsNullOrEmpty(_clientId)) _clientId = Properties.Resources.ResourceManager.GetString("ClientId");
 
             _clientSecret = DataMethods.gsGetDBValue(_oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='ClientSecret' AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString(), "");
             // The stored secret is encrypted with sKey. An empty setting is not decrypted and goes
             // straight to the resource fallback.
             if (!string.IsNullOrEmpty(_clientSecret)) _clientSecret = gsDecryptPwd(_clientSecret);
-            if (string.IsNullOrEmpty(_clientSecret)) _clientSecret = Resources.ResourceManager.GetString("ClientSecret");
+            if (string.IsNullOrEmpty(_clientSecret)) _clientSecret = Properties.Resources.ResourceManager.GetString("ClientSecret");
 
             _logInfo = true;
 
@@ -257,7 +268,7 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
                 // The form data is encoded as ASCII and is not URL-encoded. Any characters outside
                 // ASCII in the code or the tokens would be sent as '?'.
                 byte[] seedBytes = ASCIIEncoding.ASCII.GetBytes(sFormData);
-                HttpWebRequest oRequest = (HttpWebRequest)System.Net.WebRequest.Create("https://api.datev.de/token");
+                HttpWebRequest oRequest = (HttpWebRequest)System.Net.WebRequest.Create(_sApiServer + "token");
                 oRequest.ContentType = "application/x-www-form-urlencoded";
                 oRequest.Method = "POST";
                 oRequest.ContentLength = seedBytes.Length;
@@ -464,7 +475,7 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
 
             try
             {
-                HttpWebRequest oRequest = mGetApiRequest("https://api.datev.de/userinfo", "GET");
+                HttpWebRequest oRequest = mGetApiRequest(_sApiServer + "userinfo", "GET");
 
                 int lStatusCode = 0;
                 string sResult = msGetResponse(ref lStatusCode, ref sMessage, oRequest);
@@ -505,7 +516,7 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
                 }
 
                 byte[] seedBytes = ASCIIEncoding.ASCII.GetBytes(sFormData);
-                HttpWebRequest oRequest = (HttpWebRequest)System.Net.WebRequest.Create("https://api.datev.de/revoke");
+                HttpWebRequest oRequest = (HttpWebRequest)System.Net.WebRequest.Create(_sApiServer + "revoke");
                 oRequest.ContentType = "application/x-www-form-urlencoded";
                 oRequest.Method = "POST";
                 oRequest.ContentLength = seedBytes.Length;
@@ -540,7 +551,7 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
             int lStatusCode = 0;
             try
             {
-                HttpWebRequest oRequest = (HttpWebRequest)System.Net.WebRequest.Create("https://api.datev.de/certs");
+                HttpWebRequest oRequest = (HttpWebRequest)System.Net.WebRequest.Create(_sApiServer + "certs");
                 string sResult = msGetResponse(ref lStatusCode, ref sMessage, oRequest);
                 return sResult;
             }
@@ -653,7 +664,7 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
                 string boundary = "------------------------" + DateTime.Now.Ticks.ToString("x");
                 byte[] formData = FormUpload.mGetMultipartFormData(postParameters, boundary);
 
-                HttpWebRequest oRequest = mGetApiRequest(msGetApiUriString("dxso-jobs", "/" + sId + "/dxso-jobs/" + sJobId + "/files", 2), "POST");
+                HttpWebRequest oRequest = mGetApiRequest(msGetApiUriString("dxso-jobs", "/clients/" + sId + "/dxso-jobs/" + sJobId + "/files", 2), "POST");
                 oRequest.PreAuthenticate = true;
                 oRequest.ContentType = "multipart/form-data; boundary=" + boundary;
                 oRequest.Headers.Add("Content-Encoding", "gzip");
@@ -690,7 +701,7 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
 
             try
             {
-                HttpWebRequest oRequest = mGetApiRequest(msGetApiUriString("dxso-jobs", "/" + sId + "/dxso-jobs/" + sJobId, 2), "PUT");
+                HttpWebRequest oRequest = mGetApiRequest(msGetApiUriString("dxso-jobs", "/clients/" + sId + "/dxso-jobs/" + sJobId, 2), "PUT");
                 oRequest.PreAuthenticate = true;
                 oRequest.ContentType = "application/merge-patch+json";
                 string sJsonData = "{\"ready\":\"true\"}";
@@ -722,7 +733,7 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
 
             try
             {
-                HttpWebRequest oRequest = mGetApiRequest(msGetApiUriString("dxso-jobs", "/" + sId + "/dxso-jobs/" + sJobId, 2), "GET");
+                HttpWebRequest oRequest = mGetApiRequest(msGetApiUriString("dxso-jobs", "/clients/" + sId + "/dxso-jobs/" + sJobId, 2), "GET");
 
                 int lStatusCode = 0;
                 string sResult = msGetResponse(ref lStatusCode, ref sMessage, oRequest);
@@ -876,7 +887,7 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
             string sMessage = null;
             try
             {
-                HttpWebRequest oRequest = mGetApiRequest(msGetApiUriString("dxso-jobs", "/" + sId + "/dxso-jobs/" + sJobId, 2), "DELETE");
+                HttpWebRequest oRequest = mGetApiRequest(msGetApiUriString("dxso-jobs", "/clients/" + sId + "/dxso-jobs/" + sJobId, 2), "DELETE");
 
                 int lStatusCode = 0;
                 string sResult = msGetResponse(ref lStatusCode, ref sMessage, oRequest);
@@ -901,7 +912,7 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
 
             try
             {
-                HttpWebRequest oRequest = mGetApiRequest(msGetApiUriString("dxso-jobs", "/" + sId + "/dxso-jobs/" + sJobId + "/protocol-entries", 2), "GET");
+                HttpWebRequest oRequest = mGetApiRequest(msGetApiUriString("dxso-jobs", "/clients/" + sId + "/dxso-jobs/" + sJobId + "/protocol-entries", 2), "GET");
 
                 int lStatusCode = 0;
                 string sResult = msGetResponse(ref lStatusCode, ref sMessage, oRequest);
