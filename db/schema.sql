@@ -111,6 +111,7 @@ CREATE TABLE tdGeneralProperties (
   PropertyValue varchar(255),
   PRIMARY KEY (PropertyName, DivisionNr, FiscalYear)
 );
+CREATE TABLE tdGeneralPropertiesMemo (PropertyName varchar(100) PRIMARY KEY, PropertyMemo text);
 
 -- Next record IDs, counted per table by the procedure spwfGetNextRecordID (RecordID).
 CREATE TABLE tsRecordIDs (TableName varchar(100) PRIMARY KEY, MaxRecordID integer NOT NULL DEFAULT 0);
@@ -3444,6 +3445,24 @@ INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, AddressI
   VALUES (11401, 'AB-11401', 2, 9470, 11401, 'EUR') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
+-- 079 FrontendApp.AspWorkflow: the mail action of a workflow rule (action type 2, main type 1)
+-- is sent by the handler of SysWorkflow/ExecuteActionMail; the mail templates it reads, the
+-- processing rows it writes once a mail is saved; sales order 7901 of address 7901 to mail.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdMailTemplates (MailTemplateID integer PRIMARY KEY, MailTemplateFrom varchar(255),
+  CreateContact smallint NOT NULL DEFAULT 0, ContactDesc varchar(255), ContactResult varchar(100), ContactTopic varchar(100), ContactType varchar(100));
+CREATE TABLE IF NOT EXISTS tdWorkflowRuleProcessings (ProcessingID integer PRIMARY KEY, RuleID integer, ProcessingDate timestamp,
+  EntityID integer NOT NULL DEFAULT 0, RecordID integer NOT NULL DEFAULT 0);
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS DeliveryAddressID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderSum numeric(19,4) NOT NULL DEFAULT 0;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('SysWorkflow', 'ExecuteActionMail', 2, 1, 4, 'dorrador.FrontendApp.AspWorkflow', 'dorrador.FrontendApp.AspWorkflow.EventExecuteActionMail')
+ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, Name1, EMail) VALUES (7901, 'Kunde Workflow', 'kunde7901@example.org') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, AddressID, CurrUnit)
+  VALUES (7901, 'AB-7901', 2, 0, 7901, 'EUR') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
 -- 106 BusinessTasks.Accounting.DatevOnline: the transfer rows and technical log of the DATEV
 -- online client, the columns it stamps on orders and booking positions. The general property
 -- DATEVOnline_URL (unset here) points the client at a stand-in of the DATEV hosts.
@@ -3492,3 +3511,56 @@ ON CONFLICT DO NOTHING;
 ALTER TABLE tdSalesOrderPayments ADD COLUMN IF NOT EXISTS PaymentCondition integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS PaymentSum numeric(19,4) NOT NULL DEFAULT 0;
 
+-- ---------------------------------------------------------------------------------------------
+-- 143 BusinessTasks.Sales.Ebay: the listings (tdebayAuctions) whose product reservations
+-- (tdProductPlanning, PlanningType 9) the reset server process releases, the sold items, and
+-- the process by name.
+CREATE TABLE IF NOT EXISTS tdebayAuctions (EbayAuctionID integer PRIMARY KEY, ItemID varchar(50), ProductID integer,
+  VariantID integer NOT NULL DEFAULT 0, Quantity integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdebayItems (ItemID varchar(50) NOT NULL, TransactionID varchar(50) NOT NULL,
+  Paid smallint NOT NULL DEFAULT 0, Shipped smallint NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0,
+  SendFeedback smallint NOT NULL DEFAULT 0);
+-- The memo properties (tokens, invoice text) the eBay settings read.
+CREATE TABLE IF NOT EXISTS tdGeneralPropertiesMemo (PropertyName varchar(100) PRIMARY KEY, PropertyMemo text);
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('ebayResetProductAvailable', 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.ProcessResetProductAvailable', 50)
+ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 082 FrontendApp.WebPortal.Elements.PPPlus: the PayPal PLUS elements (payment wall, checkout
+-- button, execute) by their element types; page 82 of portal 1 with the payment wall (element
+-- 820) that creates the PayPal payment of the visitor's cart. Cart positions that are no coupon
+-- have no CouponNumberID (the wall sends the positions "CouponNumberID IS NULL").
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdWPShoppingCartPos ALTER COLUMN CouponNumberID DROP NOT NULL;
+INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
+  (821, 'PPPlusWall', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus.PPPlusWall'),
+  (822, 'PPPlusCheckout', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus.PPPlusCheckout'),
+  (823, 'PPPlusExecute', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus.PPPlusExecute')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (82, 1, 'Bezahlen') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
+  (820, 1, 82, 0, 1, 'PPPlusWall', 821) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (820, 'PPPClientID', 'client'),
+  (820, 'PPPSecret', 'secret'), (820, 'Sandbox', '-1'), (820, 'ConfirmationPageID', '82'),
+  (820, 'TransactionDescription', 'Webshop') ON CONFLICT DO NOTHING;
+
+-- 114 BusinessTasks.PrintServices.OrderMailing: the order-mailing batch by its process name, the
+-- mailing log it writes (one batch per run, one row per order), and mail template 11401 (sender
+-- ordermail114@example.org) that the batch of sales order 11401 names.
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('OrderMailing', 'dorrador.BusinessTasks.PrintServices.OrderMailing', 'dorrador.BusinessTasks.PrintServices.OrderMailing.OrderMailingServerProcess', 1)
+  ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdOrderMailingLog (BatchID integer PRIMARY KEY, CreationUser varchar(50), CreationDate timestamp, EntityID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdOrderMailingLogPos (PosID integer PRIMARY KEY, BatchID integer, OrderID integer, MailID integer NOT NULL DEFAULT 0,
+  EMail varchar(80), ErrorText text);
+ALTER TABLE tdMailTemplates ADD COLUMN IF NOT EXISTS MailTemplateFromAlias varchar(255);
+INSERT INTO tdMailTemplates (MailTemplateID, MailTemplateFrom) VALUES (11401, 'ordermail114@example.org') ON CONFLICT DO NOTHING;
+INSERT INTO tdMailTemplateTexts (MailTemplateID, TemplateLanguage, MailTemplateSubject, TemplateText)
+  SELECT 11401, l, 'Ihr Auftrag', 'Anbei Ihr Auftrag.' FROM (VALUES ('D'), ('DE')) v(l)
+  WHERE NOT EXISTS (SELECT 1 FROM tdMailTemplateTexts WHERE MailTemplateID = 11401);
+-- The shop's price list (shop property 3) in euro, with the product's price.
+ALTER TABLE tdPriceLists ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS PriceType smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PriceDecimals integer NOT NULL DEFAULT 2;
+INSERT INTO tdPriceLists (PriceListID, PriceListDesc, CurrUnit) VALUES (1401, 'Webshop 14', 'EUR') ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 3, '1401') ON CONFLICT DO NOTHING;

@@ -4,6 +4,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using dorrador.BusinessTasks.Sales.Ebay;
 using dorrador.FrontendSystem.AspTools;
+using ToolFunctions = dorrador.BusinessTasks.Sales.Ebay.ToolFunctions;
 
 namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
 {

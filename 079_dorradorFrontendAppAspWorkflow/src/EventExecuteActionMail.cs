@@ -189,11 +189,11 @@ namespace dorrador.FrontendApp.AspWorkflow
                 switch (sEntity)
                 {
                     case "SalesOrders":
-                        lPrintFormID = FrontendApp.Print.ToolFunctions.glCreateOrderDocument(oClientInfo, lEntityRecordId, lPrintForm, FrontendApp.Print.ToolFunctions.wfEnumOrderType.wfSalesOrder, true, "", "", "", true);
+                        lPrintFormID = FrontendApp.Print.ToolFunctions.glCreateOrderDocument(oClientInfo, lEntityRecordId, lPrintForm, FrontendApp.Print.ToolFunctions.wfEnumOrderType.Sales, true, "", "", "", true);
                         break;
 
                     case "PurchaseOrders":
-                        lPrintFormID = FrontendApp.Print.ToolFunctions.glCreateOrderDocument(oClientInfo, lEntityRecordId, lPrintForm, FrontendApp.Print.ToolFunctions.wfEnumOrderType.wfPurchaseOrder, true, "", "", "", true);
+                        lPrintFormID = FrontendApp.Print.ToolFunctions.glCreateOrderDocument(oClientInfo, lEntityRecordId, lPrintForm, FrontendApp.Print.ToolFunctions.wfEnumOrderType.Purchase, true, "", "", "", true);
                         break;
                 }
                 // The attachment is passed on as the document ID in text form, for example 4711
@@ -202,10 +202,10 @@ namespace dorrador.FrontendApp.AspWorkflow
                     sAppendFile = lPrintFormID.ToString();
             }
 
-            wfEnumImportance oEMailImportance = wfEnumImportance.wfNone;
+            wfEnumImportance oEMailImportance = wfEnumImportance.wfImportanceNormal;
 
             // If MailPriority is empty or unknown, TryParse fails and sets the out value to
-            // default(wfEnumImportance). The initial wfNone value does not survive a failed parse.
+            // default(wfEnumImportance). The initial wfImportanceNormal value does not survive a failed parse.
             Enum.TryParse<wfEnumImportance>(XmlFunctions.gsGetXMLSubNodeText(oRootActionParamXml, "MailPriority", ""), out oEMailImportance);
 
             bool bConfirm = true;

@@ -14,6 +14,8 @@ namespace dorrador.FrontendApp.WebPortal.Base
     {
         public int lCurrentPageID;
         public PortalInfo oPortalInfo;
+        /// <summary>Drawn outside a portal request (e.g. as a mail's body).</summary>
+        public bool bExternalMode;
 
         public bool bInit(PortalInfo oPortalInfo, int lPageID)
         {

@@ -1,5 +1,4 @@
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.FastTrack;
 using dorrador.Sys.Tools;
 
 namespace dorrador.BusinessTasks.Sales.Ebay

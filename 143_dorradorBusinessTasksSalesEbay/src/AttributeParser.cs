@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Specialized;
 using dorrador.Sys.Data;
-using dorrador.Sys.Data.FastTrack;
 using dorrador.Sys.Tools;
 
 namespace dorrador.BusinessTasks.Sales.Ebay

@@ -122,7 +122,7 @@ public class Categories {
 			while (!frs.EOF) {
 				// The array index relies on AbsolutePosition counting rows from zero in the order
 				// they are read, so each row fills the slot matching its position.
-				lRet[frs.AbsolutePosition] = frs.get_Item(0).lValue;
+				lRet[frs.AbsolutePosition] = frs[0].lValue;
 				frs.MoveNext();
 			}
 		}
@@ -139,7 +139,7 @@ public class Categories {
 			while (!frs.EOF) {
 				// Offsetting by iCount keeps category sets from overwriting site-wide ones, e.g. 2
 				// site-wide sets and 3 category sets fill indexes 0-1, then 2-4.
-				lRet[iCount + frs.AbsolutePosition] = frs.get_Item(0).lValue;
+				lRet[iCount + frs.AbsolutePosition] = frs[0].lValue;
 				frs.MoveNext();
 			}
 		}
@@ -164,12 +164,12 @@ public class Categories {
 			if (frs.EOF) {
 				sCategoryID = "";
 			} else {
-				sCategoryID = frs.get_Item(0).sValue;
+				sCategoryID = frs[0].sValue;
 				// Parents are prepended, so a leaf C under B under A gives "A > B > C".
 				if (!string.IsNullOrEmpty(sRet)) {
-					sRet = frs.get_Item(1).sValue + " > " + sRet;
+					sRet = frs[1].sValue + " > " + sRet;
 				} else {
-					sRet = frs.get_Item(1).sValue;
+					sRet = frs[1].sValue;
 				}
 			}
 			frs.Close();
@@ -295,10 +295,10 @@ public class Categories {
         while (!frs.EOF) {
           // Stored durations containing an underscore keep only the part after the first
           // underscore, e.g. "X_7" becomes "7".
-          if (StringFunctions.InStr(-1, frs.get_Item(0).sValue, "_", true) > 0)
-            sRet[frs.AbsolutePosition] = StringFunctions.Split(frs.get_Item(0).sValue, "_")[1];
+          if (StringFunctions.InStr(-1, frs[0].sValue, "_", true) > 0)
+            sRet[frs.AbsolutePosition] = StringFunctions.Split(frs[0].sValue, "_")[1];
           else
-            sRet[frs.AbsolutePosition] = frs.get_Item(0).sValue;
+            sRet[frs.AbsolutePosition] = frs[0].sValue;
           frs.MoveNext();
         }
       }
@@ -311,10 +311,10 @@ public class Categories {
       if (!frs.EOF) {
         sRet = new string[frs.RecordCount];
         while (!frs.EOF) {
-          if (StringFunctions.InStr(-1, frs.get_Item(0).sValue, "_", true) > 0)
-            sRet[frs.AbsolutePosition] = StringFunctions.Split(frs.get_Item(0).sValue, "_")[1];
+          if (StringFunctions.InStr(-1, frs[0].sValue, "_", true) > 0)
+            sRet[frs.AbsolutePosition] = StringFunctions.Split(frs[0].sValue, "_")[1];
           else
-            sRet[frs.AbsolutePosition] = frs.get_Item(0).sValue;
+            sRet[frs.AbsolutePosition] = frs[0].sValue;
           frs.MoveNext();
         }
       }

@@ -118,7 +118,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 					{
 						if (!(sInternalCurrency == sEbayPrices))
 						{
-							sValue = (string) DataTypeFunctions.gsCStr((decimal) Currencies.gcCurrConvert(oClientInfo, DataTypeFunctions.gcCCur(sValue), oClientInfo.oClientProperties.lCurrentPeriod, sInternalCurrency, 0, sEbayPrices, 0, true));
+							sValue = (string) DataTypeFunctions.gsCStr((decimal) Currencies.gcCurrConvert(oClientInfo, DataTypeFunctions.gcCCur(sValue), oClientInfo.oClientProperties.dtBookingDate, sInternalCurrency, 0, sEbayPrices, 0, true));
 						}
 					}
 				}
@@ -163,7 +163,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 					{
 						if (!(sInternalCurrency == sEbayPrices))
 						{
-							sValue = (string) DataTypeFunctions.gsCStr((decimal) Currencies.gcCurrConvert(oClientInfo, DataTypeFunctions.gcCCur(sValue), oClientInfo.oClientProperties.lCurrentPeriod, sInternalCurrency, 0, sEbayPrices, 0, true));
+							sValue = (string) DataTypeFunctions.gsCStr((decimal) Currencies.gcCurrConvert(oClientInfo, DataTypeFunctions.gcCCur(sValue), oClientInfo.oClientProperties.dtBookingDate, sInternalCurrency, 0, sEbayPrices, 0, true));
 						}
 					}
 				}

@@ -98,7 +98,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 					int lLast = moMessages.Count() - 1;
 					for (int i = 0; i <= lLast; i++)
 					{
-						if ((oMessage.dtCreationTime > ((DisputeMessage) moMessages.get_Item(i)).dtCreationTime))
+						if ((oMessage.dtCreationTime > ((DisputeMessage) moMessages[i]).dtCreationTime))
 						{
 							lIndex = i;
 							break;

@@ -889,7 +889,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 tmpForEach10 = oImages.Count() - 1;
                 for (lItemSpecificsAmount = 0; lItemSpecificsAmount <= tmpForEach10; lItemSpecificsAmount++)
                 {
-                    oImg = (Image)oImages.get_Item(lItemSpecificsAmount);
+                    oImg = (Image)oImages[lItemSpecificsAmount];
                     // Images marked for upload are sent to the marketplace and the returned URL is
                     // used; the others are linked from the document store, using https unless the
                     // general property asks for links without SSL.
@@ -955,7 +955,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                     tmpForEach12 = oShipmentConditions.Count() - 1;
                     for (lcnt = 0; lcnt <= tmpForEach12; lcnt++)
                     {
-                        oShipmentCondition = (ShipmentCondition)oShipmentConditions.get_Item(lcnt);//Kondition des Shippings
+                        oShipmentCondition = (ShipmentCondition)oShipmentConditions[lcnt];//Kondition des Shippings
 
                         // The stored condition is replaced by the one valid for the current site,
                         // so whether it counts as international is taken from the mapped service.
@@ -1479,7 +1479,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 Sys.Data.FastRecordset rsProdDescAndCategory = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "p.Name1,p.Name2", "tdProducts p", "p.ProductID=" + lProductID, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 // Title is Name1 and Name2 joined with a space, so an empty Name2 leaves a
                 // trailing space.
-                sTitle = rsProdDescAndCategory.get_Item(0).sValue + " " + rsProdDescAndCategory.get_Item(1).sValue;
+                sTitle = rsProdDescAndCategory[0].sValue + " " + rsProdDescAndCategory[1].sValue;
 
                 string sSQLWhere = "ProductID=" + lProductID.ToString();
                 sUnit = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ISNULL(SalesUnit,BaseUnit)", "tdProducts", sSQLWhere, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -1558,15 +1558,15 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                     rsProdDesc = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, "Name1,Name2,MemoText", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (!rsProdDesc.EOF)
                     {
-                        if (!string.IsNullOrEmpty(rsProdDesc.get_Item(2).sValue))
-                            rsProdDesc.get_Item(2).Value = StringFunctions.Replace(rsProdDesc.get_Item(2).sValue, StringFunctions.vbCrLf(), "<br>", true);
+                        if (!string.IsNullOrEmpty(rsProdDesc[2].sValue))
+                            rsProdDesc[2].Value = StringFunctions.Replace(rsProdDesc[2].sValue, StringFunctions.vbCrLf(), "<br>", true);
                     }
                 }
 
                 if (!rsProdDesc.EOF)
                 {
-                    sTitle = rsProdDesc.get_Item(0).sValue + " " + rsProdDesc.get_Item(1).sValue;
-                    sDesc = rsProdDesc.get_Item(2).sValue;
+                    sTitle = rsProdDesc[0].sValue + " " + rsProdDesc[1].sValue;
+                    sDesc = rsProdDesc[2].sValue;
                 }
                 rsProdDesc.Close();
             }
@@ -1684,9 +1684,9 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 while (!rsImage.EOF)
                 {
                     Image oImage = new Image();
-                    oImage.lDocumentId = rsImage.get_Item(0).lValue;
-                    oImage.sImageName = Sys.Document.DocDocumentsT.gsGetDocumentName(oClientInfo, rsImage.get_Item(0).lValue, false);
-                    oImage.lGalleryType = rsImage.get_Item(1).lValue;
+                    oImage.lDocumentId = rsImage[0].lValue;
+                    oImage.sImageName = Sys.Document.DocDocumentsT.gsGetDocumentName(oClientInfo, rsImage[0].lValue, false);
+                    oImage.lGalleryType = rsImage[1].lValue;
                     oImage.bUpload = (sImageUsage == "Upload");
                     oImagesCollection.Add(oImage, "", -1, -1);
                     rsImage.MoveNext();
@@ -1726,7 +1726,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             Sys.Xml.XmlNode oNode = null;
             for (int i = 0, loopTo = oNodeList.length - 1; i <= loopTo; i++)
             {
-                oNode = oNodeList.get_item(i);//das dynamische Element in eine Variable uebernehmen
+                oNode = oNodeList[i];//das dynamische Element in eine Variable uebernehmen
                 Image oImage = new Image();
                 oImage.gbInit(oNode);
                 oImage.bUpload = (sImageUsage == "Upload");
@@ -1757,7 +1757,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             Sys.Xml.XmlNode oNode = null;
             for (int i = 0, loopTo = oNodeList.length - 1; i <= loopTo; i++)
             {
-                oNode = oNodeList.get_item(i);//das dynamische Element in eine Variable uebernehmen
+                oNode = oNodeList[i];//das dynamische Element in eine Variable uebernehmen
                 ShipmentCondition oShipmentCondition = new ShipmentCondition();
                 oShipmentCondition.gbInit(oNode);
                 oItem.oShipmentConditions.Add(oShipmentCondition, "", -1, -1);

@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
             // A per-site lock keeps concurrent timer events from refreshing the same site twice;
             // if it is held, this run skips.
-            if (!Sys.Main.SysLocks.gbSetSysLock(oClientInfo, Sys.Main.PublicEnums.wfEnumSysLockTypes.eNoSynchro, "TimerUpdateEbay", nSiteID.ToString(), ref sProsId))
+            if (!Sys.Main.SysLocks.gbSetSysLock(oClientInfo, Sys.Main.PublicEnums.wfEnumSysLockTypes.wfSysLockTypeExclusive, "TimerUpdateEbay", nSiteID.ToString(), ref sProsId))
             {
                 return;
             }

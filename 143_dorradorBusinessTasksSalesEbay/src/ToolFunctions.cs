@@ -12,7 +12,6 @@ using dorrador.BusinessTasks.Stock.StockVariants;
 using dorrador.BusinessTasks.Sales.Prices;
 using RestSharp;
 using Newtonsoft.Json;
-using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 
 namespace dorrador.BusinessTasks.Sales.Ebay
@@ -1139,7 +1138,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
         //==============================================================
         {
             // The value is XML-encoded. The CDATA variant below inserts the value unencoded.
-            return "<" + sName + ">" + sValue.gsXMLEncode() + "</" + sName + ">";
+            return "<" + sName + ">" + XmlFunctions.gsXMLEncode(sValue) + "</" + sName + ">";
         }
 
         //==============================================================
@@ -2164,7 +2163,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             bUseDorradorProductNames = GeneralProperties.gbGetGeneralProperty(oClientInfo, "ebayUseDorradorProductNames", false, 0, 0);
             bItemIDReferenceNumber = GeneralProperties.gbGetGeneralProperty(oClientInfo, "eBayItemIDReferenceNumber", false, 0, 0);
 
-            if (!oPos.gbNew(oClientInfo, Orders.PublicEnums.wfEnumSalesPosTypes.wfRegularPos)) return false;
+            if (!oPos.gbNew(oClientInfo, Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct)) return false;
             if (!SalesOrderPosMethods.gbSetProduct(oClientInfo, oOrder, oPos, lProductID, true)) return false;
 
             if (lVariantID != 0)
@@ -2183,7 +2182,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             if (!bUseDorradorProductNames && !string.IsNullOrEmpty(sName2)) oPos.oMember.set_Prop("Name2", (object)sName2);
             // Conversion uses the current period's rate. Prices already in the target currency are
             // left unchanged.
-            if (sPriceCurr != sPriceTargetCurr) cPrice = Currencies.gcCurrConvert(oClientInfo, cPrice, oClientInfo.oClientProperties.lCurrentPeriod, sPriceCurr, 0, sPriceTargetCurr, 0);
+            if (sPriceCurr != sPriceTargetCurr) cPrice = Currencies.gcCurrConvert(oClientInfo, cPrice, oClientInfo.oClientProperties.dtBookingDate, sPriceCurr, 0, sPriceTargetCurr, 0);
 
             int lQuantDecimalsTemp = 0;
             decimal cUnitConversionTemp = 0;

@@ -3,7 +3,7 @@ using System.Linq;
 using dorrador.BusinessTasks.Sales.Ebay.com.ebay.developer;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
-using dorrador.BusinessTasks.Sales.Ebay.Feedbacks;
+using static dorrador.BusinessTasks.Sales.Ebay.Feedbacks;
 
 namespace dorrador.BusinessTasks.Sales.Ebay
 {

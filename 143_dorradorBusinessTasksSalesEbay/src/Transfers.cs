@@ -6,12 +6,10 @@ using System.Security.Cryptography;
 
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
-using dorrador.BusinessTasks.Tools;
 using dorrador.BusinessTasks.Base.General;
-using dorrador.BusinessTasks.Sales.Sale.Sale;
 
 using dorrador.BusinessTasks.Sales.Ebay.com.ebay.developer;
-using dorrador.Sys.Data.Extensions;
+using static dorrador.Sys.Data.Extensions;
 using dorrador.Sys.Document;
 using Newtonsoft.Json;
 

@@ -17,6 +17,9 @@ namespace dorrador.Sys.Tools
         public static bool gbCBool(this object vntValue) => DataTypeFunctions.gbCBool(vntValue);
         public static string Left(this string sValue, int lLen) => StringFunctions.Left(sValue, lLen);
         public static string Mid(this string sValue, int lStart) => StringFunctions.Mid(sValue, lStart);
+        public static string Mid(this string sValue, int lStart, int lLen) => StringFunctions.Mid(sValue, lStart, lLen);
+        public static string Replace(this string sValue, string sFind, string sReplace, bool bBinaryMode) => StringFunctions.Replace(sValue, sFind, sReplace, bBinaryMode);
+        public static string Replace(this string sValue, string sFind, int lReplace, bool bBinaryMode) => StringFunctions.Replace(sValue, sFind, lReplace, bBinaryMode);
         public static int Len(this string sValue) => StringFunctions.Len(sValue);
         public static string LCase(this string sValue) => StringFunctions.LCase(sValue);
         public static string UCase(this string sValue) => StringFunctions.UCase(sValue);

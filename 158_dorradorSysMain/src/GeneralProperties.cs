@@ -5,7 +5,7 @@ namespace dorrador.Sys.Main
 {
     /// <summary>
     /// Program options kept in tdGeneralProperties (PropertyName, DivisionNr, FiscalYear,
-    /// PropertyValue, PropertyMemo): one row per name, division (0 = all) and fiscal year (0 = all).
+    /// PropertyValue): one row per name, division (0 = all) and fiscal year (0 = all).
     /// </summary>
     public class GeneralProperties
     {
@@ -92,14 +92,19 @@ namespace dorrador.Sys.Main
             return DataMethods2.glDBDeletePQ(oClientInfo, msTable, msKeyClause, moKey(sName, lDivision, lYear)) >= 0;
         }
 
+        // Long texts stand in tdGeneralPropertiesMemo (PropertyName, PropertyMemo), where the callers read them.
         public static string gsGetGeneralPropertyMemo(ClientInfo oClientInfo, string sName, string sDefault = "")
         {
-            return DataMethods.gsGetDBValuePQ(oClientInfo, "PropertyMemo", msTable, msKeyClause, moKey(sName, 0, 0), sDefault);
+            return DataMethods.gsGetDBValuePQ(oClientInfo, "PropertyMemo", "tdGeneralPropertiesMemo", "PropertyName=@PropertyName", new QueryParams("PropertyName", sName), sDefault);
         }
 
         public static bool gbSetGeneralPropertyMemo(ClientInfo oClientInfo, string sName, string sText)
         {
-            return mbSet(oClientInfo, sName, "PropertyMemo", sText, 0, 0);
+            QueryParams oParams = new QueryParams("PropertyName", sName);
+            oParams.AddParam("Value", sText ?? "");
+            if (DataMethods.gbDBExistsPQ(oClientInfo, "PropertyName", "tdGeneralPropertiesMemo", "PropertyName=@PropertyName", oParams))
+                return DataMethods2.glDBUpdatePQ(oClientInfo, "tdGeneralPropertiesMemo", "PropertyMemo=@Value", "PropertyName=@PropertyName", oParams) == 1;
+            return DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdGeneralPropertiesMemo (PropertyName,PropertyMemo) VALUES(@PropertyName,@Value)", oParams) == 1;
         }
 
         /// <summary>

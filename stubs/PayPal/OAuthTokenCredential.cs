@@ -1,4 +1,4 @@
-// Stands for the PayPal .NET SDK (PayPal.Api, not served as a package): only OAuthTokenCredential,
+// Stands for the PayPal .NET SDK (PayPal.Api, not served as a package): OAuthTokenCredential (the payment objects are in Payments.cs),
 // which gets an access token by client credentials from the configured endpoint.
 using System;
 using System.Collections.Generic;

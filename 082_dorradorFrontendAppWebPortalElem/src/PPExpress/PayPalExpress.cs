@@ -309,7 +309,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPExpress
                 // only produces a task and a log entry, since the money has already moved.
                 if (bJSONOk && Convert.ToDecimal(sCaptAmmount.Replace(".", ",")) != oOrder.oMember.get_cProp("OrderSumGross", 0))
                 {
-                    PPPlusTools.gbCreateTask(this.oPortalInfo, "Webshop: PayPal Express Fehler", sTaskSubjectError, lTaskUserError, lSalesOrderID, "PayPal Express: Die via PayPal Express Bezahlte Summe (" + sCaptAmmount.gsFormatNumber(2) + ") stimmt nicht mit dem Brutto-Gesamtbetrag (" + oOrder.oMember.get_cProp("OrderSumGross", 0).gsFormatNumber(2) + " des Verkaufsbelegs überein! Manuelle Prüfung ist notwendig! PayPal-Transactions-ID: " + sCaptureID);
+                    PPPlusTools.gbCreateTask(this.oPortalInfo, "Webshop: PayPal Express Fehler", sTaskSubjectError, lTaskUserError, lSalesOrderID, "PayPal Express: Die via PayPal Express Bezahlte Summe (" + DataTypeFunctions.gsFormatNumber(sCaptAmmount, 2) + ") stimmt nicht mit dem Brutto-Gesamtbetrag (" + oOrder.oMember.get_cProp("OrderSumGross", 0).gsFormatNumber(2) + " des Verkaufsbelegs überein! Manuelle Prüfung ist notwendig! PayPal-Transactions-ID: " + sCaptureID);
                     mHandleError(this.oPortalInfo, 0, String.Empty, "bExecute() -> captured amount != OrderSumGross ! (" + sCaptAmmount + " != " + oOrder.oMember.get_sProp("OrderSumGross", "") + ") -> lSalesOrderID= " + lSalesOrderID.ToString(), null);
                 }
 
@@ -342,11 +342,11 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPExpress
                     {
                         if (lSmartReportID > 0)
                         {
-                            lDocumentID = ToolFunctions.glCreateOrderDocument(this.oPortalInfo.oClientInfo, lSalesOrderID, 0, ToolFunctions.wfEnumOrderType.vwfVerkaufsbeleg, true, string.Empty, string.Empty, string.Empty, true, string.Empty, lSmartReportID);
+                            lDocumentID = ToolFunctions.glCreateOrderDocument(this.oPortalInfo.oClientInfo, lSalesOrderID, 0, ToolFunctions.wfEnumOrderType.Sales, true, string.Empty, string.Empty, string.Empty, true, string.Empty, lSmartReportID);
                         }
                         else
                         {
-                            lDocumentID = ToolFunctions.glCreateOrderDocument(this.oPortalInfo.oClientInfo, lSalesOrderID, lPrintFormID, ToolFunctions.wfEnumOrderType.vwfVerkaufsbeleg, true, "", "", "", true);
+                            lDocumentID = ToolFunctions.glCreateOrderDocument(this.oPortalInfo.oClientInfo, lSalesOrderID, lPrintFormID, ToolFunctions.wfEnumOrderType.Sales, true, "", "", "", true);
                         }
                     }
                     catch (Exception)
@@ -440,7 +440,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPExpress
                     oPage.bInit(oPortalInfo, lPageID);
                     oPage.bExternalMode = true;
 
-                    oPage.bDraw(oHTML);
+                    oPage.bDrawPage(oHTML);
 
                     this.oPortalInfo.sDocType = sDocType;
                 }
@@ -548,13 +548,13 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPExpress
                         while (!oRsPositions.EOF)
                         {
                             oPositionsHTML.bAppend("<tr>" + StringFunctions.vbCrLf());
-                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRsPositions.Fields("PosNumber").sValue) + "</td>" + StringFunctions.vbCrLf());
-                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRsPositions.Fields("ProductNumber").sValue) + "</td>" + StringFunctions.vbCrLf());
-                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRsPositions.Fields("Name1").sValue) + "</td>" + StringFunctions.vbCrLf());
-                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRsPositions.Fields("Quantity").sValue) + "</td>" + StringFunctions.vbCrLf());
-                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRsPositions.Fields("Unit").sValue) + "</td>" + StringFunctions.vbCrLf());
-                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(DataTypeFunctions.gsFormatNumber(oRsPositions.Fields("Price").cValue, 2)) + "</td>" + StringFunctions.vbCrLf());
-                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(DataTypeFunctions.gsFormatNumber(oRsPositions.Fields("PriceS").cValue + oRsPositions.Fields("DiscountS").cValue, 2)) + "</td>" + StringFunctions.vbCrLf());
+                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRsPositions.get_Fields("PosNumber").sValue) + "</td>" + StringFunctions.vbCrLf());
+                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRsPositions.get_Fields("ProductNumber").sValue) + "</td>" + StringFunctions.vbCrLf());
+                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRsPositions.get_Fields("Name1").sValue) + "</td>" + StringFunctions.vbCrLf());
+                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRsPositions.get_Fields("Quantity").sValue) + "</td>" + StringFunctions.vbCrLf());
+                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRsPositions.get_Fields("Unit").sValue) + "</td>" + StringFunctions.vbCrLf());
+                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(DataTypeFunctions.gsFormatNumber(oRsPositions.get_Fields("Price").cValue, 2)) + "</td>" + StringFunctions.vbCrLf());
+                            oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(DataTypeFunctions.gsFormatNumber(oRsPositions.get_Fields("PriceS").cValue + oRsPositions.get_Fields("DiscountS").cValue, 2)) + "</td>" + StringFunctions.vbCrLf());
                             oPositionsHTML.bAppend("</tr>" + StringFunctions.vbCrLf());
                             oRsPositions.MoveNext();
                         }
@@ -665,12 +665,12 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPExpress
                 Recordset oRs2 = DataMethods.grsGetDBRecordset(oClientInfo, "CreateContact,ContactDesc,ContactResult,ContactTopic,ContactType", "tdMailTemplates", "MailTemplateID=" + lMailTemplateID.ToString());
                 if (!oRs2.EOF)
                 {
-                    if (oRs2.Fields("CreateContact").bValue)
+                    if (oRs2.get_Fields("CreateContact").bValue)
                     {
-                        sContactDesc = oRs2.Fields("ContactDesc").sValue;
-                        sContactType = oRs2.Fields("ContactType").sValue;
-                        sContactResult = oRs2.Fields("ContactResult").sValue;
-                        sContactTopic = oRs2.Fields("ContactTopic").sValue;
+                        sContactDesc = oRs2.get_Fields("ContactDesc").sValue;
+                        sContactType = oRs2.get_Fields("ContactType").sValue;
+                        sContactResult = oRs2.get_Fields("ContactResult").sValue;
+                        sContactTopic = oRs2.get_Fields("ContactTopic").sValue;
                     }
                 }
 
@@ -700,17 +700,17 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPExpress
                 Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, "OrderNumber,Matchcode,CustomerID,AddressID,ContactID,OrderSumGross,TaxSum,CurrUnit,MemoText,PaymentRefInfo", "tdSalesOrders", "OrderID=" + lOrderID.ToString());
                 if (!oRs.EOF)
                 {
-                    sOrderNr = oRs.Fields("OrderNumber").sValue;
-                    sMatchcode = oRs.Fields("Matchcode").sValue;
-                    lCustomerID = oRs.Fields("CustomerID").lValue;
-                    lAddressID = oRs.Fields("AddressID").lValue;
-                    lContactID = oRs.Fields("ContactID").lValue;
-                    sMemoText = oRs.Fields("MemoText").sValue;
-                    sPaymentRefString = oRs.Fields("PaymentRefInfo").sValue;
-                    sCurrUnit = oRs.Fields("CurrUnit").sValue;
-                    cOrderSumGross = oRs.Fields("OrderSumGross").cValue;
+                    sOrderNr = oRs.get_Fields("OrderNumber").sValue;
+                    sMatchcode = oRs.get_Fields("Matchcode").sValue;
+                    lCustomerID = oRs.get_Fields("CustomerID").lValue;
+                    lAddressID = oRs.get_Fields("AddressID").lValue;
+                    lContactID = oRs.get_Fields("ContactID").lValue;
+                    sMemoText = oRs.get_Fields("MemoText").sValue;
+                    sPaymentRefString = oRs.get_Fields("PaymentRefInfo").sValue;
+                    sCurrUnit = oRs.get_Fields("CurrUnit").sValue;
+                    cOrderSumGross = oRs.get_Fields("OrderSumGross").cValue;
                     // Net is derived as gross minus tax, for example 119.00 - 19.00 = 100.00.
-                    cOrderSumNet = cOrderSumGross - oRs.Fields("TaxSum").cValue;
+                    cOrderSumNet = cOrderSumGross - oRs.get_Fields("TaxSum").cValue;
                 }
 
                 // The info mail uses MailTemplateInfo with no recipient address. Its placeholders
@@ -738,13 +738,13 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPExpress
                     while (!oRs.EOF)
                     {
                         oPositionsHTML.bAppend("<tr>" + StringFunctions.vbCrLf());
-                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRs.Fields("PosNumber").sValue) + "</td>" + StringFunctions.vbCrLf());
-                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRs.Fields("ProductNumber").sValue) + "</td>" + StringFunctions.vbCrLf());
-                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRs.Fields("Name1").sValue) + "</td>" + StringFunctions.vbCrLf());
-                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRs.Fields("Quantity").sValue) + "</td>" + StringFunctions.vbCrLf());
-                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRs.Fields("Unit").sValue) + "</td>" + StringFunctions.vbCrLf());
-                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(DataTypeFunctions.gsFormatNumber(oRs.Fields("Price").cValue, 2)) + "</td>" + StringFunctions.vbCrLf());
-                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(DataTypeFunctions.gsFormatNumber(oRs.Fields("PriceS").cValue + oRs.Fields("DiscountS").cValue, 2)) + "</td>" + StringFunctions.vbCrLf());
+                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRs.get_Fields("PosNumber").sValue) + "</td>" + StringFunctions.vbCrLf());
+                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRs.get_Fields("ProductNumber").sValue) + "</td>" + StringFunctions.vbCrLf());
+                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRs.get_Fields("Name1").sValue) + "</td>" + StringFunctions.vbCrLf());
+                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRs.get_Fields("Quantity").sValue) + "</td>" + StringFunctions.vbCrLf());
+                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(oRs.get_Fields("Unit").sValue) + "</td>" + StringFunctions.vbCrLf());
+                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(DataTypeFunctions.gsFormatNumber(oRs.get_Fields("Price").cValue, 2)) + "</td>" + StringFunctions.vbCrLf());
+                        oPositionsHTML.bAppend("<td>" + XmlFunctions.gsXMLEncode(DataTypeFunctions.gsFormatNumber(oRs.get_Fields("PriceS").cValue + oRs.get_Fields("DiscountS").cValue, 2)) + "</td>" + StringFunctions.vbCrLf());
                         oPositionsHTML.bAppend("</tr>" + StringFunctions.vbCrLf());
                         oRs.MoveNext();
                     }

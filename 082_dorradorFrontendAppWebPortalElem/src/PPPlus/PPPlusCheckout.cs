@@ -8,7 +8,6 @@ using dorrador.Sys.Data;
 using dorrador.FrontendApp;
 using dorrador.FrontendApp.WebPortal;
 using dorrador.FrontendApp.WebPortal.Elements.PPPlus;
-using dorrador.FrontendApp.WebShop.SalesElements;
 using PayPal.Api;
 using Newtonsoft;
 using Newtonsoft.Json;

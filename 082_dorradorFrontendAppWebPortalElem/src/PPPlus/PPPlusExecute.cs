@@ -466,9 +466,9 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
                         // A positive SmartReportID takes precedence over PrintFormID when creating
                         // the attached document.
                         if (lSmartReportID > 0)  // Smart Report
-                            lReturnID = ToolFunctions.glCreateOrderDocument(moPortalInfo.oClientInfo, lNewOrderID, 0, ToolFunctions.wfEnumOrderType.wftpShopOrder, true, string.Empty, string.Empty, string.Empty, true, string.Empty, lSmartReportID);
+                            lReturnID = ToolFunctions.glCreateOrderDocument(moPortalInfo.oClientInfo, lNewOrderID, 0, ToolFunctions.wfEnumOrderType.Sales, true, string.Empty, string.Empty, string.Empty, true, string.Empty, lSmartReportID);
                         else
-                            lReturnID = ToolFunctions.glCreateOrderDocument(moPortalInfo.oClientInfo, lNewOrderID, lPrintFormNew, ToolFunctions.wfEnumOrderType.wftpShopOrder, true, "", "", "", true);
+                            lReturnID = ToolFunctions.glCreateOrderDocument(moPortalInfo.oClientInfo, lNewOrderID, lPrintFormNew, ToolFunctions.wfEnumOrderType.Sales, true, "", "", "", true);
 
                         // A return of 0 means no document was created. sDocumentID then stays
                         // empty and the mails go out without an attachment.
@@ -551,7 +551,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
                 WPPage oPage = new WPPage();
                 oPage.bInit(oPortalInfo, lPrintFormID);
                 oPage.bExternalMode = true;
-                oPage.bDraw(sbOut);
+                oPage.bDrawPage(sbOut);
                 oPortalInfo.sDocType = sCurrentDoctype;
             }
             // Template recipients are later joined with ";". The customer addresses are normalised

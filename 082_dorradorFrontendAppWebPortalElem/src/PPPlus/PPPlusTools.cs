@@ -37,7 +37,20 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
             if (string.IsNullOrEmpty(sAccessToken))
                 return null;
 
-            return goGetAPIContext(sAccessToken, oSettings.bPPP_Sandbox);
+            APIContext oAPIContext = goGetAPIContext(sAccessToken, oSettings.bPPP_Sandbox);
+            mSetEndpoint(oPortalInfo, oAPIContext.Config);
+            return oAPIContext;
+        }
+
+        /// <summary>
+        /// A configured URL (user preference BasePayPal_URL) overrides the host of the mode in the
+        /// SDK's config, as for the PayPal reader of 109.
+        /// </summary>
+        internal static void mSetEndpoint(PortalInfo oPortalInfo, Dictionary<string, string> oConfig)
+        {
+            string sURL = User.gsGetUserPreference(oPortalInfo.oClientInfo, "BasePayPal_URL", false, false, "");
+            if (!string.IsNullOrEmpty(sURL))
+                oConfig["endpoint"] = sURL.TrimEnd('/');
         }
 
         internal static APIContext goGetAPIContext(string sPPAccessToken, bool bSandbox = false)
@@ -81,6 +94,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
                 oSDKConfig.Add("mode", "live");
 
             oSDKConfig.Add("Accept-Language", "de_DE");
+            mSetEndpoint(oPortalInfo, oSDKConfig);
 
             try
             {
@@ -184,7 +198,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
                 sProductNumber = poSalesPos.oMember.get_sProp("ProductNumber","");
 
                 if (string.IsNullOrEmpty(sName))
-                    sName = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "Name1", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    sName = DataMethods.gsGetDBValue(oPortalInfo.oClientInfo, "Name1", "tdProducts", "ProductID=" + lProductID.ToString(), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (string.IsNullOrEmpty(sDesc))
                     sDesc = sName;
@@ -312,15 +326,15 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
             //feedback-return...
 
             string sTmpUrl = string.Empty;
-            sTmpUrl = Base.Links.gsGetPageLink(oPortalInfo, lConfirmationPageID, 0, false, "URLTYPE=RETURN", lExecuteElementID, 0, 0, string.Empty, true, true);
+            sTmpUrl = Base.Links.gsGetPageLink(oPortalInfo, lConfirmationPageID, 0, false, "URLTYPE=RETURN", lExecuteElementID, 0, 0);
             oRedirectUrls.return_url = sTmpUrl;
 
-            sTmpUrl = Base.Links.gsGetPageLink(oPortalInfo, lCancelPageID, 0, false, "URLTYPE=CANCEL", lExecuteElementID, 0, 0, string.Empty, true, true);
+            sTmpUrl = Base.Links.gsGetPageLink(oPortalInfo, lCancelPageID, 0, false, "URLTYPE=CANCEL", lExecuteElementID, 0, 0);
             oRedirectUrls.cancel_url = sTmpUrl;
 
             // The notify link is built with the fourth argument set to true, unlike the return and
             // cancel links.
-            sTmpUrl = Base.Links.gsGetPageLink(oPortalInfo, lConfirmationPageID, 0, true, "URLTYPE=NOTIFY", lExecuteElementID, 0, 0, string.Empty, true, true);
+            sTmpUrl = Base.Links.gsGetPageLink(oPortalInfo, lConfirmationPageID, 0, true, "URLTYPE=NOTIFY", lExecuteElementID, 0, 0);
             oTransaction.notify_url = sTmpUrl;
 
             oAmount.total = gsGetCurrency(cOrderSum);
@@ -347,6 +361,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
             // The context is built from the token the caller passes in, so that token must come
             // from the same mode (sandbox or live) as bSandbox.
             oApiContext = goGetAPIContext(sAccessToken, bSandbox);
+            mSetEndpoint(oPortalInfo, oApiContext.Config);
 
             if (bLogging)
                 gLogSysEvent(oPortalInfo, "INFO", "goCreatePayment", "TRY CREATE PAYMENT", oPayMent);
@@ -444,6 +459,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
                 return null;
 
             APIContext oApiContext = goGetAPIContext(sAccessToken, oPPPSettings.bPPP_Sandbox);
+            mSetEndpoint(oPortalInfo, oApiContext.Config);
 
             try
             {

@@ -1,0 +1,105 @@
+// Stands for PayPal's REST API v1 (the endpoints 082's PayPal PLUS elements call through the SDK):
+// an HttpListener on 127.0.0.1 that hands out a token for one client and keeps payments in memory
+// (create, look up, patch, execute into a completed sale).
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Text.RegularExpressions;
+using Newtonsoft.Json.Linq;
+
+namespace PayPalServer
+{
+    public sealed class PayPalServer : IDisposable
+    {
+        readonly HttpListener moListener = new HttpListener();
+        public readonly Dictionary<string, JObject> Payments = new Dictionary<string, JObject>();
+        public string ClientID = "client", Secret = "secret", Token = "stand-in-token";
+        public string BaseUrl { get; }
+
+        public PayPalServer()
+        {
+            var l = new TcpListener(IPAddress.Loopback, 0);
+            l.Start();
+            int lPort = ((IPEndPoint)l.LocalEndpoint).Port;
+            l.Stop();
+            BaseUrl = "http://127.0.0.1:" + lPort + "/";
+            moListener.Prefixes.Add(BaseUrl);
+            moListener.Start();
+            moListener.BeginGetContext(OnContext, null);
+        }
+
+        void OnContext(IAsyncResult ar)
+        {
+            HttpListenerContext ctx;
+            try { ctx = moListener.EndGetContext(ar); } catch { return; }
+            moListener.BeginGetContext(OnContext, null);
+            string sBody = new StreamReader(ctx.Request.InputStream).ReadToEnd();
+            int lStatus = 200;
+            string sAnswer;
+            lock (this) sAnswer = Answer(ctx.Request.HttpMethod, ctx.Request.Url.AbsolutePath, ctx.Request.Headers["Authorization"], sBody, ref lStatus);
+            var aBytes = Encoding.UTF8.GetBytes(sAnswer);
+            ctx.Response.StatusCode = lStatus;
+            ctx.Response.ContentType = "application/json";
+            ctx.Response.OutputStream.Write(aBytes, 0, aBytes.Length);
+            ctx.Response.Close();
+        }
+
+        static string Error(ref int lStatus, int lCode, string sName)
+        {
+            lStatus = lCode;
+            return new JObject(new JProperty("name", sName), new JProperty("message", sName)).ToString();
+        }
+
+        string Answer(string sMethod, string sPath, string sAuth, string sBody, ref int lStatus)
+        {
+            if (sPath == "/v1/oauth2/token")
+                return sAuth == "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(ClientID + ":" + Secret))
+                    ? new JObject(new JProperty("token_type", "Bearer"), new JProperty("access_token", Token)).ToString()
+                    : Error(ref lStatus, 401, "invalid_client");
+            if (sAuth != "Bearer " + Token) return Error(ref lStatus, 401, "AUTHENTICATION_FAILURE");
+            Match m = Regex.Match(sPath, "^/v1/payments/payment(?:/([^/]+))?(/execute)?$");
+            if (!m.Success) return Error(ref lStatus, 404, "NOT_FOUND");
+            if (sMethod == "POST" && !m.Groups[1].Success)
+            {
+                var oPayment = JObject.Parse(sBody);
+                string sID = "PAY-" + (Payments.Count + 1);
+                oPayment["id"] = sID;
+                oPayment["state"] = "created";
+                oPayment["links"] = new JArray(new JObject(new JProperty("rel", "approval_url"), new JProperty("method", "REDIRECT"),
+                    new JProperty("href", BaseUrl + "checkoutnow?token=" + sID)));
+                Payments[sID] = oPayment;
+                lStatus = 201;
+                return oPayment.ToString();
+            }
+            JObject oStored;
+            if (!Payments.TryGetValue(Uri.UnescapeDataString(m.Groups[1].Value), out oStored)) return Error(ref lStatus, 404, "INVALID_RESOURCE_ID");
+            if (sMethod == "PATCH")
+            {
+                foreach (JObject oPatch in JArray.Parse(sBody))
+                {
+                    string[] asPath = ((string)oPatch["path"]).Trim('/').Split('/');
+                    JToken oParent = oStored;
+                    for (int i = 0; i < asPath.Length - 1; i++)
+                        oParent = oParent is JArray ? oParent[int.Parse(asPath[i])] : (oParent[asPath[i]] ?? (oParent[asPath[i]] = new JObject()));
+                    oParent[asPath[asPath.Length - 1]] = oPatch["value"];
+                }
+            }
+            else if (sMethod == "POST" && m.Groups[2].Success)
+            {
+                oStored["state"] = "approved";
+                oStored["payer"]["payer_info"] = new JObject(new JProperty("payer_id", (string)JObject.Parse(sBody)["payer_id"]));
+                oStored["transactions"][0]["related_resources"] = new JArray(new JObject(new JProperty("sale",
+                    new JObject(new JProperty("id", "SALE-" + oStored["id"]), new JProperty("state", "completed")))));
+            }
+            return oStored.ToString();
+        }
+
+        public void Dispose()
+        {
+            moListener.Close();
+        }
+    }
+}
