@@ -3463,6 +3463,28 @@ INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, AddressI
   VALUES (7901, 'AB-7901', 2, 0, 7901, 'EUR') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
+-- 146 BusinessTasks.Sales.POS: the point of sale of user ADM (customer 9470, gross prices), its
+-- currency with the till account, the receipt order type (20, SalesOrder.OrderTypes) and the
+-- cash reports by their reporting names.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdPOSPointOfSales (PointOfSaleID integer PRIMARY KEY, PointOfSaleDesc varchar(100),
+  UserAccount varchar(50), InActive smallint NOT NULL DEFAULT 0, POSDefaultCustomerID integer NOT NULL DEFAULT 0,
+  DefaultCustomerMaxAmount numeric(19,4) NOT NULL DEFAULT 0, PriceType integer NOT NULL DEFAULT 0,
+  ServerPrintConfig integer NOT NULL DEFAULT 0, SalesOrderReferenceText varchar(100), SalesOrderReferenceSign varchar(100),
+  SalesOrderReferenceOrderNumber varchar(100), SalesOrderReferenceDate smallint NOT NULL DEFAULT 0,
+  SalesOrderShipmentCondition varchar(50), SalesOrderSource varchar(50));
+CREATE TABLE IF NOT EXISTS tdPOSPointOfSaleCurrencies (PointOfSaleID integer NOT NULL, CurrUnit varchar(10) NOT NULL,
+  CurrRate double precision NOT NULL DEFAULT 0, ImpersonalAccountPOS integer NOT NULL DEFAULT 0, PRIMARY KEY (PointOfSaleID, CurrUnit));
+CREATE TABLE IF NOT EXISTS tdPOSPaymentConditionImpersonalAccounts (ConditionID integer NOT NULL, CurrUnit varchar(10),
+  PointOfSaleID integer, ImpersonalAccount integer NOT NULL DEFAULT 0);
+INSERT INTO tdPOSPointOfSales (PointOfSaleID, PointOfSaleDesc, UserAccount, POSDefaultCustomerID, PriceType)
+  VALUES (9460, 'Kasse 1', 'ADM', 9470, -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdPOSPointOfSaleCurrencies (PointOfSaleID, CurrUnit, ImpersonalAccountPOS) VALUES (9460, 'EUR', 1600) ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, Fincancials)
+  VALUES (20, 'Kassenbeleg', 'KB', 'SalesInvoice', 1) ON CONFLICT (OrderType) DO NOTHING;
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS POSPointOfSaleID integer NOT NULL DEFAULT 0;
+
+-- ---------------------------------------------------------------------------------------------
 -- 106 BusinessTasks.Accounting.DatevOnline: the transfer rows and technical log of the DATEV
 -- online client, the columns it stamps on orders and booking positions. The general property
 -- DATEVOnline_URL (unset here) points the client at a stand-in of the DATEV hosts.
@@ -3559,8 +3581,4 @@ INSERT INTO tdMailTemplates (MailTemplateID, MailTemplateFrom) VALUES (11401, 'o
 INSERT INTO tdMailTemplateTexts (MailTemplateID, TemplateLanguage, MailTemplateSubject, TemplateText)
   SELECT 11401, l, 'Ihr Auftrag', 'Anbei Ihr Auftrag.' FROM (VALUES ('D'), ('DE')) v(l)
   WHERE NOT EXISTS (SELECT 1 FROM tdMailTemplateTexts WHERE MailTemplateID = 11401);
--- The shop's price list (shop property 3) in euro, with the product's price.
-ALTER TABLE tdPriceLists ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS PriceType smallint NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS PriceDecimals integer NOT NULL DEFAULT 2;
-INSERT INTO tdPriceLists (PriceListID, PriceListDesc, CurrUnit) VALUES (1401, 'Webshop 14', 'EUR') ON CONFLICT DO NOTHING;
-INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 3, '1401') ON CONFLICT DO NOTHING;
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS UseXInvoice integer NOT NULL DEFAULT 0;

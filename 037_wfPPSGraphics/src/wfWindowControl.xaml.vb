@@ -76,7 +76,7 @@ Partial Public Class wfWindowControl
 
 #Region " Public Functions "
 
-    Public ReadOnly Property WindowContent() As System.Windows.UIElement
+    Public Property WindowContent() As System.Windows.UIElement
         Get
             ' Content that is not a UIElement, such as a plain string, gives Nothing.
             If TypeOf ScvContent.Content Is System.Windows.UIElement Then
@@ -85,6 +85,9 @@ Partial Public Class wfWindowControl
                 Return Nothing
             End If
         End Get
+        Set(ByVal value As System.Windows.UIElement)
+            ScvContent.Content = value
+        End Set
     End Property
 
     Public Sub CloseWindow()

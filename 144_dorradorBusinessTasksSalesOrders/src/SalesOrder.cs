@@ -20,6 +20,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
         private SalesOrderTaxes moTaxes;
         private SalesOrderPayments moPayments;
 
+        /// <summary>The order type a POS receipt falls back to (a row of tdSalesOrderTypes).</summary>
+        public enum OrderTypes { OrderType_SalesPOS = 20 }
+
         public DynamicObject oMember
         {
             get

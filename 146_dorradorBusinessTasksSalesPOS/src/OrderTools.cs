@@ -524,7 +524,7 @@ namespace dorrador.BusinessTasks.Sales.POS
             // An empty string takes the broader database check. A null currency fails at Length.
             if (sCurrUnit.Length > 0)
             {
-                int lCurrentPOSImpersonalAccount = POSTools.glGetCurrentPOSImpersonalAccount(oClientInfo, sCurrUnit);
+                int lCurrentPOSImpersonalAccount = POSTools.glGetCurrentPOSImpersonalAccount(oClientInfo, sCurrUnit, "ImpersonalAccountPOS");
                 int lCashPaymentCondition = POSTools.glGetImpersonalAccountPaymentCondition(oClientInfo, lCurrentPOSImpersonalAccount, sCurrUnit);
                 if (lPaymentConditionID == lCashPaymentCondition)
                     bResult = true;
@@ -896,7 +896,7 @@ namespace dorrador.BusinessTasks.Sales.POS
         /// <returns></returns>
         public static bool gbStartServerPrint(ClientInfo oClientInfo, int lOrderID)
         {
-            return ToolFunctions.gbCreateServerPrint(oClientInfo, lOrderID, ToolFunctions.wfEnumOrderType.enOrder);
+            return ToolFunctions.gbCreateServerPrint(oClientInfo, lOrderID, ToolFunctions.wfEnumOrderType.Sales);
         }
 
         /// <summary>

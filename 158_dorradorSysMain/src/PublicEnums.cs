@@ -9,8 +9,8 @@ namespace dorrador.Sys.Main
         {
             wfPageSizeBrowser = 1,
             wfPageSizeReporting = 2,
-            // The names the manufacturing reports use for the report page size.
-            wfPageBody = wfPageSizeReporting, wfEPS_SubPage = wfPageSizeReporting, prPortrait = wfPageSizeReporting, Rpt = wfPageSizeReporting
+            // The names the manufacturing and POS reports use for the report page size.
+            wfPageBody = wfPageSizeReporting, wfEPS_SubPage = wfPageSizeReporting, prPortrait = wfPageSizeReporting, Rpt = wfPageSizeReporting, wfPageSepa = wfPageSizeReporting, wfenPS_DataGrid = wfPageSizeReporting, wfLargePageSize = wfPageSizeReporting, wfPageSizeLarge = wfPageSizeReporting
         }
         /// <summary>
         /// The value is passed to SysLocks.gbSetSysLock as the lock mode.
