@@ -3567,6 +3567,33 @@ INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUE
   (820, 'PPPSecret', 'secret'), (820, 'Sandbox', '-1'), (820, 'ConfirmationPageID', '82'),
   (820, 'TransactionDescription', 'Webshop') ON CONFLICT DO NOTHING;
 
+-- ---------------------------------------------------------------------------------------------
+-- 014 FrontendApp.Webshop.ASPWebshop: what the shop's product list and cart read of a product
+-- (its web row, name, stock notice, price) and product 1401 of group WS14 in shop 14.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS MatchcodeAdd varchar(50),
+  ADD COLUMN IF NOT EXISTS StockNotification numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS NoPriceText varchar(255),
+  ADD COLUMN IF NOT EXISTS OnlyB2B smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS HotTopic smallint NOT NULL DEFAULT 0;
+INSERT INTO tdProducts (ProductID, ProductNumber, ProductGroup, Name1, BaseUnit, ProductType) VALUES
+  (1401, 'WS-1401', 'WS14', 'Webshop Lampe', 'Stk', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopProducts (ProductID) VALUES (1401) ON CONFLICT DO NOTHING;
+-- The shop's price list (shop property 3) in euro with the product's price, and what pricing
+-- reads of a price list (replacement and promotion lists, base list, validity).
+ALTER TABLE tdPriceLists ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS PriceType smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PriceDecimals integer NOT NULL DEFAULT 2, ADD COLUMN IF NOT EXISTS ActionPriceList integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BasePriceList integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD COLUMN IF NOT EXISTS ValidTo timestamp;
+CREATE TABLE IF NOT EXISTS tdPriceListReplace (PriceListID integer NOT NULL, ReplaceListID integer NOT NULL, DateFrom timestamp, DateTo timestamp);
+CREATE TABLE IF NOT EXISTS tdPriceListActionLists (PriceListID integer NOT NULL, ActionListID integer NOT NULL, DateFrom timestamp, DateTo timestamp);
+INSERT INTO tdPriceLists (PriceListID, PriceListDesc, CurrUnit) VALUES (1401, 'Webshop 14', 'EUR') ON CONFLICT DO NOTHING;
+INSERT INTO tdPriceListProducts (PriceListID, ProductID, VariantID, Quantity, Price) SELECT 1401, 1401, 0, 0, 12.5
+  WHERE NOT EXISTS (SELECT 1 FROM tdPriceListProducts WHERE PriceListID = 1401);
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 3, '1401') ON CONFLICT DO NOTHING;
+-- The shop's style settings and its order attributes, which the cart reads.
+CREATE TABLE IF NOT EXISTS tdWebShopStyles (WebShopID integer NOT NULL, StyleName varchar(100) NOT NULL, StyleProperty varchar(100) NOT NULL,
+  StylePropertyValue varchar(255), PRIMARY KEY (WebShopID, StyleName, StyleProperty));
+CREATE TABLE IF NOT EXISTS tdWebshopAttributes (WebShopID integer NOT NULL, AttributeName varchar(100) NOT NULL, PRIMARY KEY (WebShopID, AttributeName));
+
 -- 114 BusinessTasks.PrintServices.OrderMailing: the order-mailing batch by its process name, the
 -- mailing log it writes (one batch per run, one row per order), and mail template 11401 (sender
 -- ordermail114@example.org) that the batch of sales order 11401 names.
@@ -3582,3 +3609,7 @@ INSERT INTO tdMailTemplateTexts (MailTemplateID, TemplateLanguage, MailTemplateS
   SELECT 11401, l, 'Ihr Auftrag', 'Anbei Ihr Auftrag.' FROM (VALUES ('D'), ('DE')) v(l)
   WHERE NOT EXISTS (SELECT 1 FROM tdMailTemplateTexts WHERE MailTemplateID = 11401);
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS UseXInvoice integer NOT NULL DEFAULT 0;
+-- What the order-mail placeholders read of a sales order.
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS OrderTypeDesc varchar(100), ADD COLUMN IF NOT EXISTS ReferenceSign varchar(100),
+  ADD COLUMN IF NOT EXISTS ReferenceDate timestamp, ADD COLUMN IF NOT EXISTS ParcelTrackingNumber varchar(255);
+

@@ -2,7 +2,7 @@
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
 // strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, @@IDENTITY, N'...', DELETE t, INSERT t, db..name,
-// UPDATE t ... FROM t a, name = (subquery) in a select list, COLLATE, INSERT t(t.a), SET t.a).
+// UPDATE t ... FROM t a, name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
 // becomes "name" to match.
 using System;
@@ -184,8 +184,12 @@ namespace SqlServer
             {
                 N n = L[i], nx = i + 1 < L.Count ? L[i + 1] : null;
                 if (Is(n, "SELECT")) bSelectList = true; else if (Is(n, "FROM")) bSelectList = false;
-                if (bSelectList && n.K == 'w' && nx?.S == "=" && i + 2 < L.Count && L[i + 2].K == 'g' && (L[i - 1].S == "," || Is(L[i - 1], "SELECT")))
-                { Add(sb, "(" + R(L[i + 2].Kids) + ") AS " + n.S); i += 2; continue; }      // name = (subquery) in a select list
+                if (bSelectList && n.K == 'w' && nx?.S == "=" && i + 2 < L.Count && (L[i - 1].S == "," || Is(L[i - 1], "SELECT")))
+                {                                                                            // name = expression in a select list
+                    int e = i + 2;
+                    while (e < L.Count && L[e].S != "," && !Is(L[e], "FROM")) e++;
+                    Add(sb, R(L.GetRange(i + 2, e - i - 2)) + " AS " + n.S); i = e - 1; continue;
+                }
                 if (IsHints(n)) continue;                                                    // t (NOLOCK)
                 if (Is(n, "COLLATE") && nx?.K == 'w')                                        // a case-sensitive collation -> "C"
                 { if (nx.S.IndexOf("_CS", StringComparison.OrdinalIgnoreCase) >= 0) Add(sb, "COLLATE \"C\""); i++; continue; }
