@@ -3613,3 +3613,59 @@ ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS UseXInvoice integer NOT NULL DE
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS OrderTypeDesc varchar(100), ADD COLUMN IF NOT EXISTS ReferenceSign varchar(100),
   ADD COLUMN IF NOT EXISTS ReferenceDate timestamp, ADD COLUMN IF NOT EXISTS ParcelTrackingNumber varchar(255);
 
+-- ---------------------------------------------------------------------------------------------
+-- 104/105/046/010 tests (046's payment-rate check needs nothing more): 105's opportunity from a
+-- CRM contact (the opportunity columns and one rating).
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdSalesOpportunities ADD COLUMN IF NOT EXISTS OrderSum numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CurrUnit varchar(10),
+  ADD COLUMN IF NOT EXISTS OpportunityRating integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS EntryDate timestamp, ADD COLUMN IF NOT EXISTS CreationDate timestamp,
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS OpportunityDate timestamp, ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderSumInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddressID integer, ADD COLUMN IF NOT EXISTS RepresentativeID integer,
+  ADD COLUMN IF NOT EXISTS CustomerID integer, ADD COLUMN IF NOT EXISTS SalesContactID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdSalesOpportunityRatings (RatingID integer PRIMARY KEY, RatingDesc varchar(100));
+INSERT INTO tdSalesOpportunityRatings (RatingID, RatingDesc) VALUES (1, 'Warm') ON CONFLICT DO NOTHING;
+-- 104's serial mail (tsServerProcesses 'SendSerieMail') to a static target group: the group, its
+-- manually added addresses, the activity with its mail and the recipients it records.
+CREATE TABLE IF NOT EXISTS tdMarketingTargetGroups (TargetGroupID integer PRIMARY KEY, TargetGroupDesc varchar(255), TargetGroupFilter text,
+  TargetGroupFilterAll integer NOT NULL DEFAULT 0, Additive integer NOT NULL DEFAULT 0, ContactMethod integer NOT NULL DEFAULT 0,
+  OnlyContacts integer NOT NULL DEFAULT 0, AddressAttributesClause text, ContactAttributesClause text, ContactFilterClause text,
+  ContactGroups varchar(255), CRMEventID integer NOT NULL DEFAULT 0, CRMEventType integer NOT NULL DEFAULT 0, AutoRecalcDynamic smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdMarketingTargetGroupFilter (TargetGroupID integer, AddressID integer, AdditionalAddress smallint NOT NULL DEFAULT 0,
+  DynamicGroupName varchar(100));
+CREATE TABLE IF NOT EXISTS tdMarketingTargetGroupsDynamic (TargetGroupID integer, DynamicGroupName varchar(100));
+CREATE TABLE IF NOT EXISTS tdMarketingActivities (ActivityID integer PRIMARY KEY, ActivityType varchar(100), ActivityDesc varchar(255),
+  UserName varchar(50), ActivityDate timestamp, TargetGroupID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdMarketingActivityEMails (ActivityID integer PRIMARY KEY, EMailTopic varchar(255), EMailFormat integer NOT NULL DEFAULT 0,
+  EMailPriority integer NOT NULL DEFAULT 0, EMailText text, EMailSender varchar(255), EMailToSend integer NOT NULL DEFAULT 0,
+  EMailContactGroup varchar(100), EMailParam text);
+CREATE TABLE IF NOT EXISTS tdMarketingActivityAddresses (ActivityID integer, AddressID integer, ContactID integer NOT NULL DEFAULT 0,
+  EMail varchar(100), Status varchar(255));
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('SendSerieMail', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SendSerieMail', 50) ON CONFLICT DO NOTHING;
+-- 010's transfer of a partner's sales contact (BusinessLink2/TransferSalesContact, ISysEvents2):
+-- the partner by its number, the foreign IDs the contact keeps, the lead's transfer protocol.
+ALTER TABLE tdPartners ADD COLUMN IF NOT EXISTS PartnerNumber varchar(50);
+ALTER TABLE tdSalesContacts ADD COLUMN IF NOT EXISTS SalesContactERPID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddressERPID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdLeads ADD COLUMN IF NOT EXISTS LeadTransferProtocoll text, ADD COLUMN IF NOT EXISTS LastContactDate timestamp;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('BusinessLink2', 'TransferSalesContact', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferSalesContact')
+  ON CONFLICT DO NOTHING;
+
+-- 115 BusinessTasks.Reporting.PlanningTable: the planning board created by name from its
+-- tsPlanningTables row, and the current user's planning entries (tsTempPPSPlanning) whose dates its
+-- moves change; two entries of PPS order 9601 (116) for ADM.
+CREATE TABLE IF NOT EXISTS tsPlanningTables (TableName varchar(100) PRIMARY KEY, TableDesc varchar(255), BusinessComponent varchar(255),
+  BusinessTaskFullName varchar(255), WithDragAndDrop smallint NOT NULL DEFAULT 0);
+INSERT INTO tsPlanningTables (TableName, TableDesc, BusinessComponent, BusinessTaskFullName, WithDragAndDrop) VALUES ('PPSPlanningOverviewDetails',
+  'Produktionsplanung', 'dorrador.BusinessTasks.Reporting.PlanningTable', 'dorrador.BusinessTasks.Reporting.PlanningTable.PPSPlanningOverviewDetails', 1) ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tsTempPPSPlanning (EntryID integer PRIMARY KEY, UserInitials varchar(50), PPSOrderID integer NOT NULL DEFAULT 0,
+  PPSOrderPosID integer NOT NULL DEFAULT 0, AllocationPlanID integer NOT NULL DEFAULT 0, PPSOrderWorkplanPosID integer NOT NULL DEFAULT 0,
+  AllocDesc varchar(255), Utilization integer NOT NULL DEFAULT 0, AllocFrom timestamp, AllocTo timestamp, AllocAmount numeric(19,4) NOT NULL DEFAULT 0,
+  IsReadOnly smallint NOT NULL DEFAULT 0, ResourceGroupID integer NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0);
+ALTER TABLE tdPPSOrders ADD COLUMN IF NOT EXISTS DescriptionText varchar(255);
+INSERT INTO tsTempPPSPlanning (EntryID, UserInitials, PPSOrderID, AllocDesc, AllocFrom, AllocTo, AllocAmount) VALUES
+  (11501, 'ADM', 9601, 'Sägen', '2026-03-02 08:00', '2026-03-02 10:00', 7200),
+  (11502, 'ADM', 9601, 'Schweißen', '2026-03-02 10:00', '2026-03-02 11:30', 5400) ON CONFLICT DO NOTHING;
+-- An entry of PPS order 9602 already worked on.
+INSERT INTO tsTempPPSPlanning (EntryID, UserInitials, PPSOrderID, AllocDesc, AllocFrom, AllocTo, AllocAmount, IsReadOnly) VALUES
+  (11503, 'ADM', 9602, 'Montage', '2026-03-03 08:00', '2026-03-03 09:00', 3600, 1) ON CONFLICT DO NOTHING;
