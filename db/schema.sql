@@ -3651,6 +3651,18 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('BusinessLink2', 'TransferSalesContact', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferSalesContact')
   ON CONFLICT DO NOTHING;
 
+-- 118 BusinessTasks.PrintServices: what the print-form export/import reads and writes of a form
+-- and of a section's cells.
+ALTER TABLE tdPrintForms ADD COLUMN IF NOT EXISTS DesignType integer NOT NULL DEFAULT 0;
+-- Print batches (tsPrintBatches), their positions (tsPrintBatch: the record, its form in Parameter)
+-- and the batch types naming the IBatchPrintState class run once a batch is printed.
+CREATE TABLE IF NOT EXISTS tsPrintBatchTypes (BatchTypeID integer PRIMARY KEY, BatchTypeDesc varchar(100), BatchCommitPage varchar(255),
+  BusinessTaskFullName varchar(255));
+CREATE TABLE IF NOT EXISTS tsPrintBatches (BatchID integer PRIMARY KEY, BatchDesc varchar(255), BatchTypeID integer NOT NULL DEFAULT 0,
+  DateCreated timestamp, DivisionNr integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tsPrintBatch (BatchDataID integer PRIMARY KEY, BatchID integer, BatchDataDesc varchar(100), DateCreated timestamp,
+  DatePrinted timestamp, UserInitials varchar(50), Parameter text, RecordID integer NOT NULL DEFAULT 0, PrinterPath varchar(255));
+
 -- 115 BusinessTasks.Reporting.PlanningTable: the planning board created by name from its
 -- tsPlanningTables row, and the current user's planning entries (tsTempPPSPlanning) whose dates its
 -- moves change; two entries of PPS order 9601 (116) for ADM.

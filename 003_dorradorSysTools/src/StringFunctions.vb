@@ -210,6 +210,11 @@ Public Class StringFunctions
         End If
     End Function
 
+    ' InStr(sVal, sFind) as the callers write it (VB's two-argument form), searched from the start.
+    Public Shared Function InStr(sVal As String, sFind As String) As Integer
+        Return InStr(1, sVal, sFind)
+    End Function
+
     Public Shared Function InStr(Optional lStart As Integer = -1, Optional sVal As String = "", Optional sFind As String = "", Optional bBinaryMode As Boolean = True) As Integer
         If sVal Is Nothing Then Return Nothing
 

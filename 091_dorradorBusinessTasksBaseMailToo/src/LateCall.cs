@@ -13,6 +13,8 @@ namespace dorrador.BusinessTasks.Base.MailTools
 	internal static class LateCall
 	{
 		internal const string sCRMMarketing = "dorrador.BusinessTasks.CRM.Marketing";
+		// 104 CRM.Marketing is built into 144's assembly (Sales.Orders).
+		internal const string sCRMMarketingAssembly = "dorrador.BusinessTasks.Sales.Orders";
 		internal const string sPrint = "dorrador.FrontendApp.Print";
 		internal const string sAspReports = "dorrador.FrontendSystem.AspReports";
 		internal const string sOrderTools = "dorrador.BusinessTasks.Sales.OrderTools";

@@ -517,10 +517,10 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			{
 				sMyTemplateText = rsTemplateText.get_Fields("TemplateText").sValue;
 				object[] aPreview = { oClientInfo, "", sMyTemplateText, lMyAddressID, sMyMailAddress, lMyContactID, false, lCustomerID };
-				sMyTemplateText = (string)LateCall.goStaticRef(LateCall.sCRMMarketing, LateCall.sCRMMarketing + ".Activities", "gsGetNewSerialEMailPreview", new bool[8], aPreview); sMyMailAddress = (string)aPreview[4];
+				sMyTemplateText = (string)LateCall.goStaticRef(LateCall.sCRMMarketingAssembly, LateCall.sCRMMarketing + ".Activities", "gsGetNewSerialEMailPreview", new bool[8], aPreview); sMyMailAddress = (string)aPreview[4];
 
 				sSubject = rsTemplateText.get_Fields("MailTemplateSubject").sValue;
-				sSubject = (string)LateCall.goStatic(LateCall.sCRMMarketing, LateCall.sCRMMarketing + ".Activities", "gsSetPlaceholders", oClientInfo, lMyAddressID, lMyContactID, lCustomerID, sSubject, false);
+				sSubject = (string)LateCall.goStatic(LateCall.sCRMMarketingAssembly, LateCall.sCRMMarketing + ".Activities", "gsSetPlaceholders", oClientInfo, lMyAddressID, lMyContactID, lCustomerID, sSubject, false);
 			}
 			else
 			{
@@ -532,12 +532,12 @@ namespace dorrador.BusinessTasks.Base.MailTools
 				{
 					sMyTemplateText = rsTemplateText.get_Fields("TemplateText").sValue;
 					object[] aPreview = { oClientInfo, "", sMyTemplateText, lMyAddressID, sMyMailAddress, lMyContactID, false, lCustomerID };
-					sMyTemplateText = (string)LateCall.goStaticRef(LateCall.sCRMMarketing, LateCall.sCRMMarketing + ".Activities", "gsGetNewSerialEMailPreview", new bool[8], aPreview); sMyMailAddress = (string)aPreview[4];
+					sMyTemplateText = (string)LateCall.goStaticRef(LateCall.sCRMMarketingAssembly, LateCall.sCRMMarketing + ".Activities", "gsGetNewSerialEMailPreview", new bool[8], aPreview); sMyMailAddress = (string)aPreview[4];
 
 					sSubject = rsTemplateText.get_Fields("MailTemplateSubject").sValue;
 					if (oAddressTo != null)
 					{
-						sSubject = (string)LateCall.goStatic(LateCall.sCRMMarketing, LateCall.sCRMMarketing + ".Activities", "gsSetPlaceholders", oClientInfo, lMyAddressID, lMyContactID, lCustomerID, sSubject, false);
+						sSubject = (string)LateCall.goStatic(LateCall.sCRMMarketingAssembly, LateCall.sCRMMarketing + ".Activities", "gsSetPlaceholders", oClientInfo, lMyAddressID, lMyContactID, lCustomerID, sSubject, false);
 					}
 				}
 			}

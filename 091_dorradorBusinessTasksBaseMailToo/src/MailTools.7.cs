@@ -530,8 +530,8 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 			// also complete the To field through sToComplete.
 			if(lAddressID > 0) {
 				object[] aPreview = { oClientInfo, "", sInfoBody, lAddressID, sToComplete, lContactID, false, lCustomerID };
-				sInfoBody = (string)LateCall.goStaticRef(LateCall.sCRMMarketing, LateCall.sCRMMarketing + ".Activities", "gsGetNewSerialEMailPreview", new bool[8], aPreview); sToComplete = (string)aPreview[4];
-				sSubject = (string)LateCall.goStatic(LateCall.sCRMMarketing, LateCall.sCRMMarketing + ".Activities", "gsSetPlaceholders", oClientInfo, lAddressID, lContactID, lCustomerID, sSubject, false);
+				sInfoBody = (string)LateCall.goStaticRef(LateCall.sCRMMarketingAssembly, LateCall.sCRMMarketing + ".Activities", "gsGetNewSerialEMailPreview", new bool[8], aPreview); sToComplete = (string)aPreview[4];
+				sSubject = (string)LateCall.goStatic(LateCall.sCRMMarketingAssembly, LateCall.sCRMMarketing + ".Activities", "gsSetPlaceholders", oClientInfo, lAddressID, lContactID, lCustomerID, sSubject, false);
 			}
 
 			// An empty sender falls back to the default address. This can still be empty when no

@@ -89,6 +89,16 @@ namespace dorrador.Sys.Email
                 if (bDeliveryNotificationOnSuccess) oMsg.DeliveryNotificationOptions |= DeliveryNotificationOptions.OnSuccess;
                 if (bDeliveryNotificationOnFailure) oMsg.DeliveryNotificationOptions |= DeliveryNotificationOptions.OnFailure;
                 if (bDeliveryNotificationDelay) oMsg.DeliveryNotificationOptions |= DeliveryNotificationOptions.Delay;
+                // The documents bAddDocuments names ("DocID$PrivateDocID", "," separated), read by
+                // Sys.Document (built on this assembly, so it is named at run time).
+                foreach (string sDoc in msDocumentIDs.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
+                {
+                    int lDocID = int.Parse(sDoc.Split('$')[0]);
+                    var abDoc = (byte[])Type.GetType("dorrador.Sys.Document.DocumentTools, dorrador.Sys.Document", true).GetMethod("galGetDocumentBinaryData").Invoke(null, new object[] { oClientInfo, lDocID });
+                    Recordset rsDoc = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "DocumentDesc, DocumentTypeDesc", "tdDocuments", "DocumentID=@ID", new QueryParams("ID", lDocID), "", "");
+                    string sType = rsDoc["DocumentTypeDesc"].sValue;
+                    oMsg.Attachments.Add(new Attachment(new System.IO.MemoryStream(abDoc), rsDoc["DocumentDesc"].sValue, sType.Contains("/") ? sType : null));
+                }
             }
             catch (Exception ex)
             {
