@@ -3681,3 +3681,63 @@ INSERT INTO tsTempPPSPlanning (EntryID, UserInitials, PPSOrderID, AllocDesc, All
 -- An entry of PPS order 9602 already worked on.
 INSERT INTO tsTempPPSPlanning (EntryID, UserInitials, PPSOrderID, AllocDesc, AllocFrom, AllocTo, AllocAmount, IsReadOnly) VALUES
   (11503, 'ADM', 9602, 'Montage', '2026-03-03 08:00', '2026-03-03 09:00', 3600, 1) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 038 jobs: a production order made from a sales order position (released bill 9384 of product
+-- 9384, 2 pieces of material 9382 each; order type 9381 passes its states on), the position's
+-- link to its production order.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS ProductionOrderID integer NOT NULL DEFAULT 0;
+INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (9384, 'P-9384', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponents (ComponentID, DescriptionText, ProductID, ComponentUnit, BaseUnit, Status) VALUES (9384, 'Baugruppe frei', 9384, 'Stk', 'Stk', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ComponentPosTypeID, ReferenceKeyID, PosIndex, Quantity, ComponentPosUnit, BaseUnit) VALUES
+  (938401, 9384, 2, 9382, 1, 2, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, StateOutput) VALUES (9381, 'Fertigungsauftrag', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderPos (OrderPosID, ProductID) VALUES (938401, 9384) ON CONFLICT DO NOTHING;
+-- A confirmation state of material positions (quantities reported on them).
+INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, IsPosState, IsConfirm) VALUES (9385, 'Material bestätigt', 3, 2, -1, -1) ON CONFLICT DO NOTHING;
+-- The plan costs of an order: material 9382 costs 2.50 a piece (cost type 9381, per unit).
+CREATE TABLE IF NOT EXISTS tdCostTypes (CostTypeID integer PRIMARY KEY, CostTypeDesc varchar(100), IsFixedAll smallint NOT NULL DEFAULT 0,
+  IsFixedPerProcess smallint NOT NULL DEFAULT 0, IsCostPerUnit smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductCostTypes (ProductID integer, CostTypeID integer, CostValue numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ProductID, CostTypeID));
+CREATE TABLE IF NOT EXISTS tdCalculationCostTypeDefaults (CostTypeID integer PRIMARY KEY, ValuationID integer NOT NULL DEFAULT 0, UseProductionPos smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderCosts (ProductionCostID integer PRIMARY KEY, RecordTypeID integer NOT NULL DEFAULT 0, ProductionOrderID integer,
+  ProductionOrderPosID integer NOT NULL DEFAULT 0, ProductionOrderPosStateID integer NOT NULL DEFAULT 0, CostTypeID integer NOT NULL DEFAULT 0,
+  CostValue numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0);
+INSERT INTO tdCostTypes (CostTypeID, CostTypeDesc, IsCostPerUnit) VALUES (9381, 'Material', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductCostTypes (ProductID, CostTypeID, CostValue) VALUES (9382, 9381, 2.5) ON CONFLICT DO NOTHING;
+
+-- 071 jobs (printing): the PDF of a report reads its background/append documents (066); an image
+-- field of 070 (type 5) in the header of report 9001 shows document 8001.
+ALTER TABLE tdSmartReports ADD COLUMN IF NOT EXISTS PDFBackGroundDoc integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PDFAppendDoc integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PDFBackGroundDocFirstPage integer NOT NULL DEFAULT 0;
+INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES
+  (5, 'Image', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.Image') ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldLeft, FieldWidth, FieldHeight, FieldDesc) VALUES
+  (9205, 9101, 5, 0, 150, 40, 10, 'Logo') ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) SELECT 9205, 'DocumentID', '8001'
+  WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportFieldProperties WHERE FieldID=9205);
+
+-- ---------------------------------------------------------------------------------------------
+-- 084 jobs: the coupon field of the cart page 7 (element 73) and a rating form of the product
+-- page 2 (element 74, anonymous ratings of products, entity 2000) with the ratings they save;
+-- coupon number GS-96111 of coupon 9611.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdRatings (RatingID integer PRIMARY KEY, EntityID integer, RecordID integer, AddressID integer NOT NULL DEFAULT 0,
+  Rating integer NOT NULL DEFAULT 0, MemoText text, RatingDate timestamp, WPLogID integer NOT NULL DEFAULT 0);
+INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
+  (843, 'AddCoupon', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.AddCoupon'),
+  (844, 'Ratings', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.Ratings')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
+  (73, 1, 7, 0, 3, 'Coupon', 843), (74, 1, 2, 0, 3, 'Rating', 844) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (74, 'RatingOrigin', '2000'),
+  (74, 'AllowAnonymous', '-1') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (73, 'InfoTextOK', '', 'Gutschein hinzugefügt'),
+  (73, 'ErrTextUsed', '', 'Gutschein schon verwendet') ON CONFLICT DO NOTHING;
+INSERT INTO tdCouponNumbers (NumberID, CouponID, CouponNumber) VALUES (96111, 9611, 'GS-96111') ON CONFLICT DO NOTHING;
+-- The checkout: the order button of the PayPal PLUS page 82 (element 821) turns the cart into a sales order,
+-- which keeps the PayPal sale as its payment reference.
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS PaymentRefInfo varchar(100), ADD COLUMN IF NOT EXISTS MemoText text;
+INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
+  (821, 1, 82, 0, 2, 'PPPlusExecute', 823) ON CONFLICT DO NOTHING;

@@ -5,7 +5,8 @@ using dorrador.Sys.DataConnection;
 using Xunit;
 
 // 071 SmartReport engine: report 9001 of the schema (a page header with a label, a position block
-// fed by the Leadlists report page, rows with a data label and a barcode field of 070).
+// fed by the Leadlists report page, rows with a data label and a barcode field of 070, an image
+// field showing document 8001).
 public class ReportEngineTests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
@@ -45,7 +46,23 @@ public class ReportEngineTests
         Assert.Contains("L-0001", sHtml);
         Assert.Contains("L-0002", sHtml);
         Assert.Contains("data:image/bmp;base64,", sHtml);
+        Assert.Matches("id=\"9205\"[^>]*>\\s*<img\\s+src=\"[^\"]+\"", sHtml);
         Assert.Matches("id=\"9204\"[^>]*>2</div>", sHtml);
+    }
+
+    // The Excel copy (one table row per drawn section, one cell per field) is handed on as a client
+    // value; the PDF is made from the report's HTML by 066 FrontendApp.Print.
+    [Fact]
+    public void SmartReportGivesItsRowsToExcelAndPrintsToPdf()
+    {
+        var oClientInfo = goSession();
+        var oReport = new SmartReport();
+        Assert.True(oReport.bInitReport(oClientInfo, 9001, false));
+        var oPDF = oReport.goGetPDF();
+        Assert.Equal("%PDF", System.Text.Encoding.ASCII.GetString(oPDF.oPDFStream(), 0, 4));
+        string sExcel = ClientValues.gsGetClientValue(oClientInfo, "Report_HTML_SmartReport_9001");
+        Assert.StartsWith("<table border=1>", sExcel);
+        Assert.Matches("<tr><td>(?:(?!</tr>).)*L-0001(?:(?!</tr>).)*</td></tr>", sExcel);
     }
 
     // The position block's report data source takes the parameters stored for the client per

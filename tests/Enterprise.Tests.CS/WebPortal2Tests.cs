@@ -1,5 +1,7 @@
 using static TestSession;
+using System.Collections.Specialized;
 using System.Data;
+using System.Reflection;
 using System.Web;
 using dorrador.FrontendApp.WebPortal.Base;
 using dorrador.Sys.Data;
@@ -166,5 +168,108 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
         Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdProducts INNER JOIN tdWebshopProducts ON tdWebshopProducts.ProductID=tdProducts.ProductID", sClause));
         Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdProducts INNER JOIN tdWebshopProducts ON tdWebshopProducts.ProductID=tdProducts.ProductID",
             msClause(oClientInfo, "SearchText=P-9471", "ShopProductClause")));
+    }
+    // A page whose request carries the posted form fields (name, value, ...), as the elements read them.
+    static WPPage goPost(ClientInfo oClientInfo, int lPageID, params string[] asForm)
+    {
+        var oRequest = new HttpRequest("", "http://127.0.0.1/Portal.aspx", "");
+        NameValueCollection oForm = oRequest.Form;
+        typeof(NameObjectCollectionBase).GetProperty("IsReadOnly", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(oForm, false);
+        for (int i = 0; i < asForm.Length; i += 2) oForm[asForm[i]] = asForm[i + 1];
+        var oPage = new WPPage();
+        Assert.True(oPage.bInit(new PortalInfo(oClientInfo, 1, oRequest), lPageID));
+        return oPage;
+    }
+
+    [Fact]
+    public void CouponElementPutsTheCouponIntoTheCartOnce()
+    {
+        var oClientInfo = goSession();
+        var oPortal = new PortalInfo(oClientInfo, 1, null);
+        int lCartID = dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.glCreateShoppingCart(oPortal);
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCouponNumbers SET CouponUsed=0 WHERE NumberID=96111");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPShoppingCartPos (PosID, ShoppingCartID, ProductID, Name1, Quantity, Price, PriceS, Unit) VALUES (8401, " + lCartID + ", 9471, 'Schraube', 3, 10, 30, 'Stk')");
+        dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, lCartID);
+        try
+        {
+            oClientInfo.oErrors.bClear();
+            Assert.True(goPost(oClientInfo, 7, "Coupon_Value", "GS-96111").bExecuteCommand(73));
+            Assert.Equal("", oClientInfo.oErrors.sErrText());
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdWPShoppingCartPos", "ShoppingCartID=" + lCartID + " AND ProductID=9611 AND CouponNumberID=96111 AND TextInfo='GS-96111'"));
+            Assert.Equal("Gutschein hinzugefügt", ClientValues.gsGetClientValue(oClientInfo, "WebPortalParams_InfoText", ""));
+            // The same number a second time is refused.
+            Assert.True(goPost(oClientInfo, 7, "Coupon_Value", "GS-96111").bExecuteCommand(73));
+            Assert.Contains("Gutschein schon verwendet", oClientInfo.oErrors.sErrText());
+            Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdWPShoppingCartPos", "ShoppingCartID=" + lCartID));
+        }
+        finally
+        {
+            oClientInfo.oErrors.bClear();
+            dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, 0);
+            DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCartPos", "ShoppingCartID=" + lCartID);
+            DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCarts", "ShoppingCartID=" + lCartID);
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCouponNumbers SET CouponUsed=0 WHERE NumberID=96111");
+            Toolfunctions.gbSetInfoText(oPortal, "");
+        }
+    }
+
+    [Fact]
+    public void RatingElementSavesAndUpdatesTheVisitorsRating()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tdRatings", "EntityID=2000");
+        try
+        {
+            Assert.True(goPost(oClientInfo, 2, "RatingRecordID_2000", "9471", "Rating_Value", "4", "Rating_MemoText", "Gut").bExecuteCommand(74));
+            Assert.True(goPost(oClientInfo, 2, "RatingRecordID_2000", "9471", "Rating_Value", "5").bExecuteCommand(74));
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdRatings", "EntityID=2000 AND RecordID=9471 AND Rating=5 AND MemoText='Gut'"));
+            // Without a chosen value nothing is saved.
+            Assert.False(goPost(oClientInfo, 2, "RatingRecordID_2000", "9471", "Rating_Value", "0").bExecuteCommand(74));
+            Assert.Contains("Wert der Bewertung konnte nicht ermittelt werden", oClientInfo.oErrors.sErrText());
+        }
+        finally
+        {
+            oClientInfo.oErrors.bClear();
+            DataMethods2.glDBDelete(oClientInfo, "tdRatings", "EntityID=2000");
+        }
+    }
+    [Fact]
+    public void CheckoutTurnsTheCartIntoASalesOrder()
+    {
+        var oClientInfo = goSession();
+        var oPortal = new PortalInfo(oClientInfo, 1, null);
+        int lCartID = dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.glCreateShoppingCart(oPortal);
+        // The cart at the customer's price: the payment's amount is the order's sum.
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPShoppingCartPos (PosID, ShoppingCartID, ProductID, Name1, Quantity, Price, PriceS, Unit, CouponNumberID) VALUES (8402, " + lCartID + ", 9471, 'Schraube', 3, 10, 30, 'Stk', NULL)");
+        dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, lCartID);
+        using (var oServer = new PayPalServer.PayPalServer())
+        {
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsUserPreferences WHERE Preference='BasePayPal_URL'");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsUserPreferences (Preference, UserName, PrefValue) VALUES ('BasePayPal_URL', '*', '" + oServer.BaseUrl + "')");
+            int lOrderID = 0;
+            try
+            {
+                oClientInfo.oErrors.bClear();
+                var osHTML = new FastString();
+                Assert.True(goPage(oClientInfo, 82, "PayerID=PAYER-1").bDrawElements(osHTML, 0));
+                Assert.Contains("id=\"PPPlusExecute\"", osHTML.sString);
+                Assert.True(goPage(oClientInfo, 82, "").bExecuteCommand(821));
+                lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID + " AND CartType=4");
+                Assert.NotEqual(0, lOrderID);
+                Assert.Equal(3m, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" + lOrderID + " AND ProductID=9471"));
+                Assert.Equal("SALE-PAY-1", DataMethods.gsGetDBValue(oClientInfo, "PaymentRefInfo", "tdSalesOrders", "OrderID=" + lOrderID));
+                Assert.Equal("approved", (string)oServer.Payments["PAY-1"]["state"]);
+            }
+            finally
+            {
+                oClientInfo.oErrors.bClear();
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsUserPreferences WHERE Preference='BasePayPal_URL'");
+                dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, 0);
+                DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCartPos", "ShoppingCartID=" + lCartID);
+                DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCarts", "ShoppingCartID=" + lCartID);
+                DataMethods2.glDBDelete(oClientInfo, "tdSalesOrderPos", "OrderID=" + lOrderID);
+                DataMethods2.glDBDelete(oClientInfo, "tdSalesOrders", "OrderID=" + lOrderID);
+            }
+        }
     }
 }

@@ -63,4 +63,68 @@ Public Class ProductionOrdersTests
         Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdProductionStates", "StateID=9383"))
     End Sub
 
+    <Fact>
+    Public Sub SalesOrderPositionOfAManufacturedProductGetsItsProductionOrder()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = gsAppPath()
+        Dim lDivisionNr = oClientInfo.oClientProperties.lDivisionNr
+        DataMethods2.glDBDelete(oClientInfo, "tdProductionOrders", "SalesOrderPosID=938401")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdGeneralProperties (PropertyName, DivisionNr, PropertyValue) VALUES ('PPSCreateDirectPO', " & lDivisionNr & ", '-1')")
+        Try
+            Dim oOrder As New dorrador.BusinessTasks.Sales.Orders.SalesOrder, oPos As New dorrador.BusinessTasks.Sales.Orders.SalesOrderPos
+            oOrder.oMember.Prop("OrderType") = 9381
+            oPos.oMember.Prop("OrderPosID") = 938401
+            oPos.oMember.Prop("ProductID") = 9384
+            oPos.oMember.Prop("ProductType") = 8
+            oPos.oMember.Prop("BaseQuantity") = 4D
+            oOrder.Positions.bAdd(oPos)
+            Dim bError As Boolean, sMsg As String = ""
+
+            Call New ProductionOrderEvents().OnAfter(oClientInfo, "SalesOrder", "Save", "1", oOrder, bError, sMsg)
+
+            Assert.False(bError, sMsg)
+            Dim lOrderID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderID", "tdProductionOrders", "SalesOrderPosID=938401")
+            Assert.True(lOrderID > 0)
+            Assert.Equal(lOrderID, CInt(oPos.oMember.lProp("ProductionOrderID")))
+            Assert.Equal(lOrderID, DataMethods.glGetDBValue(oClientInfo, "ProductionOrderID", "tdSalesOrderPos", "OrderPosID=938401"))
+            Dim lPosID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderID=" & lOrderID)
+            Assert.Equal(8D, Functions.gcGetProductionOrderOverallStateQuantity(oClientInfo, lOrderID, lPosID))
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdGeneralProperties", "PropertyName='PPSCreateDirectPO'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ConfirmationOfAPositionTakesItsQuantityFromTheStartState()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = gsAppPath()
+        Dim lOrderID = Functions.glCreateProductionOrder(oClientInfo, 0, 9381, 10D)
+        Dim lPosID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderID=" & lOrderID)
+        Dim lStartID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderPositionStateID", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lPosID)
+
+        ' 12 of the 30 pieces of material are reported.
+        Dim lConfirmID = Functions.glSetProductionOrderPosState(oClientInfo, lOrderID, lPosID, 9385, 12D, 0D, lStartID)
+
+        Assert.True(lConfirmID > 0, oClientInfo.oErrors.sErrText())
+        Assert.Equal(12D, Functions.gcGetProductionOrderOpenStateQuantity(oClientInfo, lOrderID, lPosID))
+        Assert.Equal(18D, Functions.gcGetOpenSingleStateQuantity(oClientInfo, lStartID, True))
+        Assert.Equal(30D, Functions.gcGetProductionOrderOverallStateQuantity(oClientInfo, lOrderID, lPosID))
+    End Sub
+
+    <Fact>
+    Public Sub PlanCostsOfTheOrderAreRebuiltFromTheMaterialCostTypes()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = gsAppPath()
+        Dim lOrderID = Functions.glCreateProductionOrder(oClientInfo, 0, 9381, 10D)
+
+        ' A second run replaces the first one's records instead of adding to them.
+        Assert.True(FunctionsCosts.gbSetPlanCostOrder(oClientInfo, lOrderID, 10D))
+        Assert.True(FunctionsCosts.gbSetPlanCostOrder(oClientInfo, lOrderID, 10D))
+
+        Dim sWhere = "ProductionOrderID=" & lOrderID & " AND RecordTypeID=1 AND CostTypeID=9381 AND ProductionOrderPosStateID=0"
+        Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdProductionOrderCosts", "ProductionOrderID=" & lOrderID))
+        Assert.Equal(30D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdProductionOrderCosts", sWhere))
+        Assert.Equal(2.5D, DataMethods.gcGetDBValue(oClientInfo, "CostValue", "tdProductionOrderCosts", sWhere))
+    End Sub
+
 End Class

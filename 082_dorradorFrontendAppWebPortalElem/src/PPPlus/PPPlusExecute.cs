@@ -192,7 +192,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
             }
 
             //Check if the Value of the Transaction equals the total of the webshop order. If not, do not start the execute, as this would cause a mismatch between the PayPal amount and the webshop order amount
-            if (Convert.ToDecimal(PPPayment.transactions[0].amount.total.Replace(".", ",")) != oSalesOrder.oMember.get_cProp("OrderSumGross"))
+            if (Convert.ToDecimal(PPPayment.transactions[0].amount.total, System.Globalization.CultureInfo.InvariantCulture) != oSalesOrder.oMember.get_cProp("OrderSumGross"))
             {
                 PPPlusTools.mHandleError(moPortalInfo, "Der Warenkorb hat sich geändert, bitte gehen Sie zurück auf die Auswahl der Zahlungsart.");
                 PPPlusTools.gLogSysEvent(moPortalInfo, "ERROR", "ExecuteCmd Execute Button", "oPayment.transactions(0).amount.total) <> oSalesOrder.oMember.get_cProp(\"OrderSumGross\")");
