@@ -3741,3 +3741,16 @@ INSERT INTO tdCouponNumbers (NumberID, CouponID, CouponNumber) VALUES (96111, 96
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS PaymentRefInfo varchar(100), ADD COLUMN IF NOT EXISTS MemoText text;
 INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
   (821, 1, 82, 0, 2, 'PPPlusExecute', 823) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 145 import of a ZUGFeRD invoice as a purchase order: the supplier is found by the seller's payee
+-- account (supplier 9455 holds the IBAN that the export writes as the payee account); its
+-- product 9471 takes the input tax key 2 (19%).
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PaymentConditions integer NOT NULL DEFAULT 0;
+INSERT INTO tdSuppliers (SupplierID, SupplierNumber, Matchcode, CurrencyUnit, Taxation) VALUES (9455, '70455', 'ZUGFeRD-Lieferant', 'EUR', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdBankDataS (BankDataID, SupplierID, BankIBAN) VALUES (9455, 9455, 'DE89 3704 0044 0532 0130 00') ON CONFLICT DO NOTHING;
+ALTER TABLE tdProductSuppliers ADD COLUMN IF NOT EXISTS SupplierProductNumber varchar(50);
+INSERT INTO tdProductSuppliers (ProductID, SupplierID, Price, Discount, SupplierProductNumber) VALUES (9471, 9455, 10, 0, 'P-9471') ON CONFLICT DO NOTHING;
+INSERT INTO tdTaxMatrix (TaxProduct, TaxBusinessPartner, SalesTax, TaxGroup, TaxGroupThreshold) VALUES (1, 1, 0, 2, 2) ON CONFLICT DO NOTHING;
+INSERT INTO tdTaxKeys (TaxKey, TaxGroup, TaxRate, TaxKeyDesc) VALUES (2, 2, 19, 'VSt 19%') ON CONFLICT (TaxKey) DO NOTHING;

@@ -34,4 +34,33 @@ public class ZugferdTests
         // The buyer is found again by its customer number.
         Assert.Equal(9470, oRead.lGetCustomerId(oClientInfo));
     }
+
+    // 145 import: the CII XML of the export, as an incoming invoice, becomes a purchase order of the
+    // supplier found by the seller's payee account (067 Purchase.Orders); its line finds the product by the
+    // supplier's product number.
+    [Fact]
+    public void CIIInvoiceIsImportedAsPurchaseOrder()
+    {
+        var oClientInfo = goSession();
+        SalesOrder oOrder = SalesOrderMethods2.goCreateSalesOrder(oClientInfo, 2, "", 9470);
+        oOrder.oMember.set_Prop("OrderNumber", "ZF-IN-1");
+        var oPos = new SalesOrderPos();
+        oPos.gbNew(oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct);
+        SalesOrderPosMethods.gbSetProduct(oClientInfo, oOrder, oPos, 9471, true);
+        oPos.oMember.set_Prop("Quantity", 5m);
+        oOrder.Positions.bAdd(oPos, -1);
+        SalesOrderMethods.gbRecalcOrder(oClientInfo, oOrder);
+        var oDoc = new Document(new Document(oClientInfo, oOrder).sGetContent(), System.Text.Encoding.UTF8);
+
+        int lSupplier = oDoc.lGetTradePartyId(oClientInfo, ZUGFeRDEnums.wfOrderType.Purchase);
+        Assert.Equal(9455, lSupplier);
+        int lOrderID = oDoc.lCreateOrder(oClientInfo, lSupplier, 1);
+        Assert.True(lOrderID > 0);
+        string sWhere = "OrderID=" + lOrderID;
+        Assert.Equal(lSupplier, DataMethods.glGetDBValue(oClientInfo, "SupplierID", "tdPurchaseOrders", sWhere, 0));
+        Assert.Equal("ZF-IN-1", DataMethods.gsGetDBValue(oClientInfo, "ReferenceOrderNumber", "tdPurchaseOrders", sWhere, ""));
+        Assert.Equal(50m, DataMethods.gcGetDBValue(oClientInfo, "OrderSum", "tdPurchaseOrders", sWhere, 0m));
+        Assert.Equal(59.5m, DataMethods.gcGetDBValue(oClientInfo, "OrderSumGross", "tdPurchaseOrders", sWhere, 0m));
+        Assert.Equal(5m, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdPurchaseOrderPos", sWhere, 0m));
+    }
 }
