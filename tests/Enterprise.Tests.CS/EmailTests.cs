@@ -16,34 +16,6 @@ public class EmailTests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
 
-    static string msReceiveOne(TcpListener oListener)
-    {
-        using (TcpClient oClient = oListener.AcceptTcpClient())
-        {
-            oClient.ReceiveTimeout = 10000;
-            var oIn = new StreamReader(oClient.GetStream(), Encoding.ASCII);
-            var oOut = new StreamWriter(oClient.GetStream(), Encoding.ASCII) { AutoFlush = true, NewLine = "\r\n" };
-            var sbData = new StringBuilder();
-            oOut.WriteLine("220 127.0.0.1");
-            for (string sLine; (sLine = oIn.ReadLine()) != null;)
-            {
-                if (sLine.ToUpperInvariant() == "DATA")
-                {
-                    oOut.WriteLine("354 go on");
-                    for (string sData; (sData = oIn.ReadLine()) != "." && sData != null;) sbData.AppendLine(sData);
-                    oOut.WriteLine("250 queued");
-                }
-                else if (sLine.ToUpperInvariant() == "QUIT")
-                {
-                    oOut.WriteLine("221 bye");
-                    break;
-                }
-                else oOut.WriteLine("250 ok");
-            }
-            return sbData.ToString();
-        }
-    }
-
     [Fact]
     public void MailGoesToTheNamedServerWithItsAddressesAndText()
     {

@@ -176,32 +176,6 @@ public class MailToolsTests
         Assert.Equal(DateTime.MinValue, DataMethods.gdtGetDBValue(oClientInfo, "LastTimerTick", "tsDatabases", "DatabaseName='enterprise'", DateTime.MinValue));
     }
 
-    // An SMTP server on 127.0.0.1 for one session: answers every command, keeps what DATA carries.
-    static string msReceiveOne(TcpListener oListener)
-    {
-        using (TcpClient oClient = oListener.AcceptTcpClient())
-        {
-            oClient.ReceiveTimeout = 10000;
-            var oIn = new StreamReader(oClient.GetStream(), Encoding.ASCII);
-            var oOut = new StreamWriter(oClient.GetStream(), Encoding.ASCII) { AutoFlush = true, NewLine = "\r\n" };
-            var sbData = new StringBuilder();
-            oOut.WriteLine("220 127.0.0.1");
-            for (string sLine; (sLine = oIn.ReadLine()) != null;)
-            {
-                string sCmd = sLine.ToUpperInvariant();
-                if (sCmd == "DATA")
-                {
-                    oOut.WriteLine("354 go on");
-                    for (string sData; (sData = oIn.ReadLine()) != "." && sData != null;) sbData.AppendLine(sData);
-                    oOut.WriteLine("250 queued");
-                }
-                else if (sCmd == "QUIT") { oOut.WriteLine("221 bye"); break; }
-                else oOut.WriteLine("250 ok");
-            }
-            return sbData.ToString();
-        }
-    }
-
     static SaveMailParams goSendParams(int lFolderID, string sTo, string sSubject) =>
         new SaveMailParams { lFolderID = lFolderID, bSend = true, sFrom = "adm@127.0.0.1", sTo = sTo, sSubject = sSubject, sContent = "<p>Hello</p>" };
 

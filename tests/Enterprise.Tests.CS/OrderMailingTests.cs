@@ -24,32 +24,6 @@ public class OrderMailingTests
         Assert.Equal("einkauf@druckerei.example", OrderMailingMethods.gsGetOrderReceiverEMail(oClientInfo, 3000, 11401));
     }
 
-    // An SMTP server on 127.0.0.1 for one session; returns what DATA carries.
-    static string msReceiveOne(TcpListener oListener)
-    {
-        using (TcpClient oClient = oListener.AcceptTcpClient())
-        {
-            oClient.ReceiveTimeout = 10000;
-            var oIn = new StreamReader(oClient.GetStream(), Encoding.ASCII);
-            var oOut = new StreamWriter(oClient.GetStream(), Encoding.ASCII) { AutoFlush = true, NewLine = "\r\n" };
-            var sbData = new StringBuilder();
-            oOut.WriteLine("220 127.0.0.1");
-            for (string sLine; (sLine = oIn.ReadLine()) != null;)
-            {
-                string sCmd = sLine.ToUpperInvariant();
-                if (sCmd == "DATA")
-                {
-                    oOut.WriteLine("354 go on");
-                    for (string sData; (sData = oIn.ReadLine()) != "." && sData != null;) sbData.AppendLine(sData);
-                    oOut.WriteLine("250 queued");
-                }
-                else if (sCmd == "QUIT") { oOut.WriteLine("221 bye"); break; }
-                else oOut.WriteLine("250 ok");
-            }
-            return sbData.ToString();
-        }
-    }
-
     [Fact]
     public void BatchMailsTheSalesOrderAsPdfToItsReceiver()
     {

@@ -15,32 +15,6 @@ using Xunit;
 [Collection("Mail")]
 public class WorkflowMailTests
 {
-    // An SMTP server on 127.0.0.1 for one session; returns the envelope and the data it got.
-    static string msReceiveOne(TcpListener oListener)
-    {
-        using (TcpClient oClient = oListener.AcceptTcpClient())
-        {
-            oClient.ReceiveTimeout = 10000;
-            var oIn = new StreamReader(oClient.GetStream(), Encoding.ASCII);
-            var oOut = new StreamWriter(oClient.GetStream(), Encoding.ASCII) { AutoFlush = true, NewLine = "\r\n" };
-            var sbData = new StringBuilder();
-            oOut.WriteLine("220 127.0.0.1");
-            for (string sLine; (sLine = oIn.ReadLine()) != null;)
-            {
-                string sCmd = sLine.ToUpperInvariant();
-                if (sCmd == "DATA")
-                {
-                    oOut.WriteLine("354 go on");
-                    for (string sData; (sData = oIn.ReadLine()) != "." && sData != null;) sbData.AppendLine(sData);
-                    oOut.WriteLine("250 queued");
-                }
-                else if (sCmd == "QUIT") { oOut.WriteLine("221 bye"); break; }
-                else { sbData.AppendLine(sLine); oOut.WriteLine("250 ok"); }
-            }
-            return sbData.ToString();
-        }
-    }
-
     [Fact]
     public void RuleSendsItsMailToTheOrderCustomer()
     {
