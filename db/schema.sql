@@ -3747,6 +3747,8 @@ INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementInd
 -- account (supplier 9455 holds the IBAN that the export writes as the payee account); its
 -- product 9471 takes the input tax key 2 (19%).
 -- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS ReferenceNumber varchar(50), ADD COLUMN IF NOT EXISTS EUVATNumber varchar(50),
+  ADD COLUMN IF NOT EXISTS TaxNumber varchar(50);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PaymentConditions integer NOT NULL DEFAULT 0;
 INSERT INTO tdSuppliers (SupplierID, SupplierNumber, Matchcode, CurrencyUnit, Taxation) VALUES (9455, '70455', 'ZUGFeRD-Lieferant', 'EUR', 1) ON CONFLICT DO NOTHING;
 INSERT INTO tdBankDataS (BankDataID, SupplierID, BankIBAN) VALUES (9455, 9455, 'DE89 3704 0044 0532 0130 00') ON CONFLICT DO NOTHING;

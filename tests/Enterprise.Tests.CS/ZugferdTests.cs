@@ -42,6 +42,9 @@ public class ZugferdTests
     public void CIIInvoiceIsImportedAsPurchaseOrder()
     {
         var oClientInfo = goSession();
+        // The purchase side of the tax matrix (other tests rewrite the matrix).
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdTaxMatrix WHERE TaxProduct=1 AND TaxBusinessPartner=1 AND SalesTax=0");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTaxMatrix (TaxProduct, TaxBusinessPartner, SalesTax, TaxGroup, TaxGroupThreshold) VALUES (1, 1, 0, 2, 2)");
         SalesOrder oOrder = SalesOrderMethods2.goCreateSalesOrder(oClientInfo, 2, "", 9470);
         oOrder.oMember.set_Prop("OrderNumber", "ZF-IN-1");
         var oPos = new SalesOrderPos();
