@@ -3749,6 +3749,7 @@ INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementInd
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS ReferenceNumber varchar(50), ADD COLUMN IF NOT EXISTS EUVATNumber varchar(50),
   ADD COLUMN IF NOT EXISTS TaxNumber varchar(50);
+CREATE TABLE IF NOT EXISTS tdZUGFeRDImport (OrderID integer, ZugferdInvoiceNumber varchar(100));
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PaymentConditions integer NOT NULL DEFAULT 0;
 INSERT INTO tdSuppliers (SupplierID, SupplierNumber, Matchcode, CurrencyUnit, Taxation) VALUES (9455, '70455', 'ZUGFeRD-Lieferant', 'EUR', 1) ON CONFLICT DO NOTHING;
 INSERT INTO tdBankDataS (BankDataID, SupplierID, BankIBAN) VALUES (9455, 9455, 'DE89 3704 0044 0532 0130 00') ON CONFLICT DO NOTHING;
