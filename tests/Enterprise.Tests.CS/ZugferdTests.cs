@@ -53,7 +53,12 @@ public class ZugferdTests
         oPos.oMember.set_Prop("Quantity", 5m);
         oOrder.Positions.bAdd(oPos, -1);
         SalesOrderMethods.gbRecalcOrder(oClientInfo, oOrder);
-        var oDoc = new Document(new Document(oClientInfo, oOrder).sGetContent(), System.Text.Encoding.UTF8);
+        string sXml = new Document(oClientInfo, oOrder).sGetContent();
+        // The supplier holds the payee account the export wrote (the house bank other tests may change).
+        string sIBAN = System.Text.RegularExpressions.Regex.Match(sXml, "<ram:IBANID>([^<]*)</ram:IBANID>").Groups[1].Value;
+        Assert.NotEqual("", sIBAN);
+        DataMethods2.glDBExecutePQ(oClientInfo, "UPDATE tdBankDataS SET BankIBAN=@IBAN WHERE BankDataID=9455", new QueryParams("IBAN", sIBAN));
+        var oDoc = new Document(sXml, System.Text.Encoding.UTF8);
 
         int lSupplier = oDoc.lGetTradePartyId(oClientInfo, ZUGFeRDEnums.wfOrderType.Purchase);
         Assert.Equal(9455, lSupplier);
