@@ -23,7 +23,11 @@ public class ZugferdTests
         oOrder.Positions.bAdd(oPos, -1);
         Assert.True(SalesOrderMethods.gbRecalcOrder(oClientInfo, oOrder));
 
+        // The payee account of the export is the first house bank account; other tests add and remove theirs.
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdBankAccounts WHERE BankAccountID=1450");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdBankAccounts (BankAccountID, BankAccountName, IBAN) VALUES (1450, 'Hausbank 145', 'DE89 3704 0044 0532 0130 00')");
         string sXml = new Document(oClientInfo, oOrder).sGetContent();
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdBankAccounts WHERE BankAccountID=1450");
         Assert.Contains("<rsm:CrossIndustryDocument", sXml);
         Assert.Contains("urn:ferd:CrossIndustryDocument:invoice:1p0:extended", sXml);
 
@@ -53,8 +57,12 @@ public class ZugferdTests
         oPos.oMember.set_Prop("Quantity", 5m);
         oOrder.Positions.bAdd(oPos, -1);
         SalesOrderMethods.gbRecalcOrder(oClientInfo, oOrder);
+        // The payee account of the export is the first house bank account; other tests add and remove theirs.
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdBankAccounts WHERE BankAccountID=1450");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdBankAccounts (BankAccountID, BankAccountName, IBAN) VALUES (1450, 'Hausbank 145', 'DE89 3704 0044 0532 0130 00')");
         string sXml = new Document(oClientInfo, oOrder).sGetContent();
-        // The supplier holds the payee account the export wrote (the house bank other tests may change).
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdBankAccounts WHERE BankAccountID=1450");
+        // The supplier holds the payee account the export wrote.
         string sIBAN = System.Text.RegularExpressions.Regex.Match(sXml, "<ram:IBANID>([^<]*)</ram:IBANID>").Groups[1].Value;
         Assert.NotEqual("", sIBAN);
         DataMethods2.glDBExecutePQ(oClientInfo, "UPDATE tdBankDataS SET BankIBAN=@IBAN WHERE BankDataID=9455", new QueryParams("IBAN", sIBAN));
