@@ -13,21 +13,6 @@ public class ReportLists2Tests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
 
-    static IRptInterface goReport(ClientInfo oClientInfo, string sReportingName)
-    {
-        string sClause = "ReportingName=" + DataTools.gsStr2Sql(sReportingName);
-        string sComponent = DataMethods.gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", sClause);
-        string sFullClassName = DataMethods.gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", sClause);
-        return (IRptInterface)BasicFunctions.CreateObject(sComponent, sFullClassName);
-    }
-
-    static string[] gasColumn(Recordset rs, string sField)
-    {
-        var a = new System.Collections.Generic.List<string>();
-        for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) a.Add(rs[sField].sValue);
-        return a.ToArray();
-    }
-
     // 131 Reminders: the batch log counts the proposal rows of open batches and the reminders of
     // processed ones, for the batches of the chosen creator.
     [Fact]

@@ -13,22 +13,6 @@ public class ReportListsTests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
 
-    // The engine's way: component and class from the reporting page's row, then CreateObject.
-    static IRptInterface goReport(ClientInfo oClientInfo, string sReportingName)
-    {
-        string sClause = "ReportingName=" + DataTools.gsStr2Sql(sReportingName);
-        string sComponent = DataMethods.gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", sClause);
-        string sFullClassName = DataMethods.gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", sClause);
-        return (IRptInterface)BasicFunctions.CreateObject(sComponent, sFullClassName);
-    }
-
-    static string[] gasColumn(Recordset rs, string sField)
-    {
-        var a = new System.Collections.Generic.List<string>();
-        for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) a.Add(rs[sField].sValue);
-        return a.ToArray();
-    }
-
     // 124 CRMMainLists: the lead list with its result texts, filtered by the dialog's lead state.
     [Fact]
     public void LeadListListsLeadsWithResultTextAndFiltersByState()

@@ -50,4 +50,20 @@ static class TestSession
             return sbData.ToString();
         }
     }
+
+    // The engine's way: component and class from the reporting page's row, then CreateObject.
+    internal static dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface goReport(ClientInfo oClientInfo, string sReportingName)
+    {
+        string sClause = "ReportingName=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sReportingName);
+        string sComponent = DataMethods.gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", sClause);
+        string sFullClassName = DataMethods.gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", sClause);
+        return (dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface)dorrador.Sys.Tools.BasicFunctions.CreateObject(sComponent, sFullClassName);
+    }
+
+    internal static string[] gasColumn(Recordset rs, string sField)
+    {
+        var a = new System.Collections.Generic.List<string>();
+        for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) a.Add(rs[sField].sValue);
+        return a.ToArray();
+    }
 }
