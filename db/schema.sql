@@ -3757,3 +3757,36 @@ ALTER TABLE tdProductSuppliers ADD COLUMN IF NOT EXISTS SupplierProductNumber va
 INSERT INTO tdProductSuppliers (ProductID, SupplierID, Price, Discount, SupplierProductNumber) VALUES (9471, 9455, 10, 0, 'P-9471') ON CONFLICT DO NOTHING;
 INSERT INTO tdTaxMatrix (TaxProduct, TaxBusinessPartner, SalesTax, TaxGroup, TaxGroupThreshold) VALUES (1, 1, 0, 2, 2) ON CONFLICT DO NOTHING;
 INSERT INTO tdTaxKeys (TaxKey, TaxGroup, TaxRate, TaxKeyDesc) VALUES (2, 2, 19, 'VSt 19%') ON CONFLICT (TaxKey) DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 148 FrontendApp.ShopConnectorShopware (V6 and V6_4 adapters): Shopware 6 shops 948 (6.4) and
+-- 949 (6.0-6.3), their APIURL set to the stand-in stubs/ShopwareServer by the tests, product
+-- profiles 948/949 exporting product 9471 into the profile's sales channel, the shop's language,
+-- currency, tax and order-state mappings. Shop order ids are the shop's 32-digit hex ids.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdSCOrders ALTER COLUMN ShopOrderID TYPE varchar(50);
+ALTER TABLE tdSCOrders ADD COLUMN IF NOT EXISTS PaymentRefInfo varchar(100), ADD COLUMN IF NOT EXISTS ContactID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdSCOrderPositions ADD COLUMN IF NOT EXISTS ShopVariantID varchar(50), ADD COLUMN IF NOT EXISTS CouponNumber varchar(50);
+ALTER TABLE tdSCProducts ADD COLUMN IF NOT EXISTS ShopVariantID varchar(50);
+CREATE TABLE IF NOT EXISTS tdSCShopCurrencies (ShopID integer NOT NULL, CurrUnit varchar(10), ShopValue varchar(50), ShopDefaultCurrency smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSCShopTaxProducts (ShopID integer NOT NULL, TaxID integer NOT NULL, ShopValue varchar(50));
+CREATE TABLE IF NOT EXISTS tdSCShopCountries (ShopID integer NOT NULL, CountryID varchar(10), ShopValue varchar(50));
+CREATE TABLE IF NOT EXISTS tdSCAddressTitles (ShopID integer NOT NULL, AddressTitleID integer NOT NULL, ShopValue varchar(50));
+ALTER TABLE tdSCShopLanguages ADD COLUMN IF NOT EXISTS ShopValue varchar(50);
+INSERT INTO tdSCShops (ShopID, ShopDesc, APIURL, APIUserName, APIPassword, ProductAssignmentField) VALUES
+  (948, 'Shopware 6.4 (Test)', 'http://127.0.0.1/api/', 'SWIA-STAND-IN', 'stand-in-secret', 'ProductNumber'),
+  (949, 'Shopware 6.3 (Test)', 'http://127.0.0.1/api/', 'SWIA-STAND-IN', 'stand-in-secret', 'ProductNumber') ON CONFLICT DO NOTHING;
+INSERT INTO tdSCShopLanguages (ShopID, LanguageID, ShopDefaultLanguage, ShopValue)
+  SELECT s, 'DE', -1, '2fbb5fe2e29a4d70aa5854ce7ce3e20b' FROM (VALUES (948), (949)) v(s) WHERE NOT EXISTS (SELECT 1 FROM tdSCShopLanguages WHERE ShopID=s);
+INSERT INTO tdSCShopCurrencies (ShopID, CurrUnit, ShopValue, ShopDefaultCurrency)
+  SELECT s, 'EUR', 'b7d2554b0ce847cd82f3ac9bd1c0dfca', -1 FROM (VALUES (948), (949)) v(s) WHERE NOT EXISTS (SELECT 1 FROM tdSCShopCurrencies WHERE ShopID=s);
+INSERT INTO tdSCShopTaxProducts (ShopID, TaxID, ShopValue)
+  SELECT s, 1, '6c3f9b2a51f94cf1b1d3c1a1c0b7e019' FROM (VALUES (948), (949)) v(s) WHERE NOT EXISTS (SELECT 1 FROM tdSCShopTaxProducts WHERE ShopID=s);
+INSERT INTO tdSCOrderStates (ShopID, OrderState, ShopOrderState) SELECT 948, 5, 'process' WHERE NOT EXISTS (SELECT 1 FROM tdSCOrderStates WHERE ShopID=948);
+INSERT INTO tdSCProductProfiles (ProductProfileID, ShopID, PriceListID, LanguageID) VALUES (948, 948, 947, 'DE'), (949, 949, 947, 'DE') ON CONFLICT DO NOTHING;
+INSERT INTO tdSCProductProfileProperties (ProductProfileID, PropName, PropValue) VALUES
+  (948, 'StorefrontID', '98432def39fc4624b33213a56b8c944d'), (949, 'StorefrontID', '98432def39fc4624b33213a56b8c944d') ON CONFLICT DO NOTHING;
+INSERT INTO tdSCShopProperties (ShopID, PropName, PropValue) VALUES (948, 'ProductExportVariantStandardVisibilityID', '98432def39fc4624b33213a56b8c944d'),
+  (949, 'ProductExportVariantStandardVisibilityID', '98432def39fc4624b33213a56b8c944d') ON CONFLICT DO NOTHING;
+INSERT INTO tdSCCustomers (ShopID, ShopCustomerID, CustomerID) SELECT 948, 'a5b2d6e8f0134c6f9e1d2c3b4a596870', 9470
+  WHERE NOT EXISTS (SELECT 1 FROM tdSCCustomers WHERE ShopID=948);

@@ -93,4 +93,10 @@ Public Class PublicEnums
 #End Region
 
 
+    ''' <summary>
+    ''' The taxation of a business partner (tdCustomers.Taxation) that tax groups are found by: 1 a domestic buyer.
+    ''' </summary>
+    Enum wfEnumCustomerType
+        wfCtBuyer = 1
+    End Enum
 End Class

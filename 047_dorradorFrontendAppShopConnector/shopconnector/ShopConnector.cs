@@ -12,7 +12,27 @@ namespace dorrador.FrontendApp.ShopConnector
 
     public enum wfEnumOrderState
     {
-        wfEnumOrderStateNew = 0, wfEnumOrderStateChanged = 1, Ready = 2, Delivered = 3, Invoice = 4
+        wfEnumOrderStateNew = 0, wfEnumOrderStateChanged = 1, Ready = 2, Delivered = 3, Invoice = 4,
+        // The states an order import leaves: imported, or imported with a customer still to check.
+        Imported = wfEnumOrderStateNew, WebshopCustomerInvalid = 5
+    }
+
+    /// <summary>The state of an imported order's customer or address against the master data.</summary>
+    public enum wfEnumOrderAddressState { Unchanged = 0, New = 1, Changed = 2 }
+
+    /// <summary>Whether a shop order was placed by a guest or from a customer account.</summary>
+    public enum wfEnumCustomerAccountMode { Customer = 0, Guest = 1 }
+
+    /// <summary>How an order position's product was matched when the shop product was not linked yet.</summary>
+    public enum wfSCProductMatchType { Linked = 0, Number = 1, Attribute = 2 }
+
+    /// <summary>The shop property ProductPriceField: which price of an order line becomes the position's unit price.</summary>
+    public enum wfMagentoProductPriceField { Calculated = 0, Net = 1, TotalPrice = 2 }
+
+    public class ConnectorEnums
+    {
+        /// <summary>tdProductProducts.RelationType of the product links a shop shows with a product.</summary>
+        public enum ShopConnectorRelationType { wfEnumSCRTAdditionalProduct = 1, wfEnumSCRTAlternativeProduct = 2 }
     }
 
     public enum wfEnumCustomerType { B2C = 0, B2B = 1, B2BwithVATNumber = 2 }
@@ -42,6 +62,11 @@ namespace dorrador.FrontendApp.ShopConnector
             if (sKeyField != null && oMember.get_lProp(sKeyField, 0) == 0)
                 oMember.set_Prop(sKeyField, RecordID.glGetNextRecordID(oClientInfo, sTable));
             return DynamicObjectTools.gbInsertTable(oClientInfo, oMember, sTable, "");
+        }
+
+        public bool bDelete(ClientInfo oClientInfo)
+        {
+            return DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM " + sTable + " WHERE " + sKeyField + "=@ID", new QueryParams("ID", oMember.get_lProp(sKeyField, 0))) > 0;
         }
 
         public bool bSave(ClientInfo oClientInfo)
@@ -162,8 +187,28 @@ namespace dorrador.FrontendApp.ShopConnector
             return o.bLoad(oClientInfo, lShopID, sShopProductID) ? o.oMember.get_lProp("ProductID", 0) : 0;
         }
 
+        /// <summary>The product of the shop variant (ShopVariantID); sShopProductID is not read.</summary>
+        public static int glGetProductID(ClientInfo oClientInfo, int lShopID, string sShopProductID, string sShopVariantID)
+        {
+            var o = new ShopConnectorProduct();
+            return o.bLoadVariant(oClientInfo, lShopID, sShopVariantID) ? o.oMember.get_lProp("ProductID", 0) : 0;
+        }
+
+        public static int glGetVariantID(ClientInfo oClientInfo, int lShopID, string sShopProductID, string sShopVariantID)
+        {
+            var o = new ShopConnectorProduct();
+            return o.bLoadVariant(oClientInfo, lShopID, sShopVariantID) ? o.oMember.get_lProp("VariantID", 0) : 0;
+        }
+
+        bool bLoadVariant(ClientInfo oClientInfo, int lShopID, string sShopVariantID)
+        {
+            var oParams = new QueryParams("ShopID", lShopID);
+            oParams.AddParam("ShopVariantID", sShopVariantID);
+            return bLoadWhere(oClientInfo, "ShopID=@ShopID AND ShopVariantID=@ShopVariantID", oParams);
+        }
+
         /// <summary>Stock on hand of the product (variant) for the shop; a negative stock counts as 0.</summary>
-        public static decimal gcGetProductAvailableStock(ClientInfo oClientInfo, int lShopID, int lProductID, int lVariantID, string sWarehouse, int lStockCalc, int lNegStockConfig, string sNegStockAttr, int lNullStockConfig, string sNullStockAttr, ref bool bOK, int lDivisionID)
+        public static decimal gcGetProductAvailableStock(ClientInfo oClientInfo, int lShopID, int lProductID, int lVariantID, string sWarehouse, int lStockCalc, int lNegStockConfig, string sNegStockAttr, int lNullStockConfig, string sNullStockAttr, ref bool bOK, int lDivisionID = 0, int lStockOption = 0)
         {
             decimal cStock = dorrador.BusinessTasks.Stock.StockMain.StockProductInfo.gcGetWarehouseStockNoDispo(oClientInfo, lProductID, lVariantID, lDivisionID);
             bOK = true;

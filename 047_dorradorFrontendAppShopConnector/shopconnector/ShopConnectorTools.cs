@@ -11,7 +11,7 @@ namespace dorrador.FrontendApp.ShopConnector
     public static class ShopConnectorTools
     {
         /// <summary>The customer of a shop customer (tdSCCustomers), else the one with the e-mail address.</summary>
-        public static int glCustomer(ClientInfo oClientInfo, int lShopID, string sShopCustomerID, string sCustomerNumber, string sEMail, int lDefault)
+        public static int glCustomer(ClientInfo oClientInfo, int lShopID, string sShopCustomerID, string sCustomerNumber, string sEMail, int lDefault = 0)
         {
             var oParams = new QueryParams("ShopID", lShopID);
             oParams.AddParam("ShopCustomerID", sShopCustomerID ?? "");
@@ -22,10 +22,13 @@ namespace dorrador.FrontendApp.ShopConnector
             return lCustomerID == 0 ? lDefault : lCustomerID;
         }
 
-        /// <summary>The ERP currency of a shop currency code (tdCurrencies), empty when unknown.</summary>
+        /// <summary>The ERP currency of a shop currency: the shop's mapping (tdSCShopCurrencies), else the code itself (tdCurrencies); empty when unknown.</summary>
         public static string gsGetCurrency(ClientInfo oClientInfo, int lShopID, string sShopCurrency)
         {
-            return DataMethods.gsGetDBValuePQ(oClientInfo, "CurrUnit", "tdCurrencies", "CurrUnit=@Curr", new QueryParams("Curr", sShopCurrency ?? ""), "");
+            var oParams = new QueryParams("Curr", sShopCurrency ?? "");
+            oParams.AddParam("ShopID", lShopID);
+            string sCurrency = DataMethods.gsGetDBValuePQ(oClientInfo, "CurrUnit", "tdSCShopCurrencies", "ShopID=@ShopID AND ShopValue=@Curr", oParams, "");
+            return sCurrency != "" ? sCurrency : DataMethods.gsGetDBValuePQ(oClientInfo, "CurrUnit", "tdCurrencies", "CurrUnit=@Curr", oParams, "");
         }
 
         /// <summary>Name1/Name2 of an address: the company, else first and last name.</summary>
@@ -38,7 +41,7 @@ namespace dorrador.FrontendApp.ShopConnector
             return oAddress;
         }
 
-        public static int glCreateAddress(ClientInfo oClientInfo, int lShopID, string sShopAddressID, DynamicObject oValues, bool bIsB2B)
+        public static int glCreateAddress(ClientInfo oClientInfo, int lShopID, string sShopAddressID, DynamicObject oValues, bool bIsB2B, int lAddressType = 0)
         {
             goFormatAddress(oClientInfo, lShopID, oValues, bIsB2B);
             int lAddressID = RecordID.glGetNextRecordID(oClientInfo, "tdAddresses");
@@ -56,7 +59,7 @@ namespace dorrador.FrontendApp.ShopConnector
             return lAddressID;
         }
 
-        public static bool gbUpdateAddress(ClientInfo oClientInfo, int lShopID, int lAddressID, DynamicObject oValues, bool bIsB2B)
+        public static bool gbUpdateAddress(ClientInfo oClientInfo, int lShopID, int lAddressID, DynamicObject oValues, bool bIsB2B, int lAddressType = 0)
         {
             goFormatAddress(oClientInfo, lShopID, oValues, bIsB2B);
             var oParams = new QueryParams("ID", lAddressID);
@@ -85,7 +88,7 @@ namespace dorrador.FrontendApp.ShopConnector
         }
 
         /// <summary>Shop field → value of the product profile's field mappings (tdSCProductProfileFieldMappings).</summary>
-        public static Dictionary<string, string> goGetProductFieldMapping(ClientInfo oClientInfo, int lProductID, int lVariantID, int lProductProfileID, bool b1, bool b2)
+        public static Dictionary<string, string> goGetProductFieldMapping(ClientInfo oClientInfo, int lProductID, int lVariantID, int lProductProfileID, bool b1 = false, bool b2 = false)
         {
             var aFields = new Dictionary<string, string>();
             Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "ShopField, ProductField", "tdSCProductProfileFieldMappings", "ProductProfileID=@ID", new QueryParams("ID", lProductProfileID));
@@ -100,7 +103,7 @@ namespace dorrador.FrontendApp.ShopConnector
         }
 
         /// <summary>The tier prices (Quantity &gt; 0, Price) of the product in the price list (tdPriceListProducts).</summary>
-        public static Recordset grsGetProductPrices(ClientInfo oClientInfo, int lProductID, int lVariantID, int lPriceListID)
+        public static Recordset grsGetProductPrices(ClientInfo oClientInfo, int lProductID, int lVariantID, int lPriceListID, bool b1 = false)
         {
             var oParams = new QueryParams("ProductID", lProductID);
             oParams.AddParam("VariantID", lVariantID);
@@ -132,6 +135,19 @@ namespace dorrador.FrontendApp.ShopConnector
         {
             return "p.ProductID, p.ProductNumber, p.Name1 AS pName1, p.Name2 AS pName2, p.Taxation, p.InActive, p.ProductWeight";
         }
+
+        /// <summary>The contact with the e-mail address (tdContacts), 0 when there is none.</summary>
+        public static int glContact(ClientInfo oClientInfo, int lShopID, string sEMail)
+        {
+            return DataMethods.glGetDBValuePQ(oClientInfo, "ContactID", "tdContacts", "EMail=@EMail", new QueryParams("EMail", sEMail ?? ""), 0);
+        }
+
+        /// <summary>Writes a request to the shop, or the shop's answer, into the shop's log.</summary>
+        public static bool bLogRequest(ClientInfo oClientInfo, int lShopID, string sMethod, string sUrl, string sContent)
+        {
+            ShopConnectorGeneral.CreateLogEntry(oClientInfo, (sMethod + " " + sUrl + " " + sContent).Trim(), null, lShopID);
+            return true;
+        }
     }
 
     public static class ShopConnectorAddress
@@ -156,6 +172,15 @@ namespace dorrador.FrontendApp.ShopConnector
             int lShopParent = DataMethods.glGetDBValuePQ(oClientInfo, "ShopCatalogID", "tdSCCatalogs", "ShopID=@ShopID AND CatalogID=@CatalogID", oParams, 0);
             if (lShopParent == 0) lShopParent = DataMethods.glGetDBValuePQ(oClientInfo, "RootCatalogID", "tdSCShops", "ShopID=@ShopID", oParams, 0);
             return lShopParent;
+        }
+
+        /// <summary>The tree path of the next catalog on the same level (last position + 1), e.g. 0001.0003. gives 0001.0004.</summary>
+        public static string gsBuildNextPositionCatalogTree(string sCatalogTree)
+        {
+            var aTree = (sCatalogTree ?? "").TrimEnd('.').Split('.');
+            string sLast = aTree[aTree.Length - 1];
+            aTree[aTree.Length - 1] = (DataTypeFunctions.glCInt(sLast) + 1).ToString().PadLeft(sLast.Length, '0');
+            return string.Join(".", aTree) + ".";
         }
 
         public static int glGetCatalogLevelPosition(string sCatalogTree)

@@ -58,12 +58,12 @@ namespace dorrador.Sys.Main
         }
 
         /// <summary>
-        /// The tax of an amount: on top of a net amount (bNet), else contained in a gross amount.
+        /// The tax of an amount: on top of a net amount (root), else contained in a gross amount.
         /// </summary>
-        public static decimal gcGetTaxValue2(ClientInfo oClientInfo, int lTaxKey, decimal cValue, bool bNet = false)
+        public static decimal gcGetTaxValue2(ClientInfo oClientInfo, int lTaxKey, decimal cValue, bool root = false)
         {
             decimal cRate = gcGetTaxRate2(oClientInfo, lTaxKey);
-            return bNet ? cValue * cRate / 100 : cValue * cRate / (100 + cRate);
+            return root ? cValue * cRate / 100 : cValue * cRate / (100 + cRate);
         }
 
         public static decimal gcGetTaxValue(ClientInfo oClientInfo, int lTaxGroup, string sEUCountry, DateTime dtDate, decimal cValue, bool bNet = false)

@@ -23,7 +23,7 @@ public class MagentoConnectorTests
             Assert.True(lShopProductID > 0, DataMethods.gsGetDBValue(oClientInfo, "LogMessage", "tdSCLogging", "ShopID=947 ORDER BY LogID DESC"));
             Assert.Equal(12.5m, (decimal)oShop.Products["P-9471"]["price"]);
 
-            int lShopOrderID = DataMethods.glGetDBValue(oClientInfo, "COALESCE(MAX(ShopOrderID),0)+1", "tdSCOrders", "ShopID=947");
+            int lShopOrderID = DataMethods.glGetDBValue(oClientInfo, "COALESCE(MAX(CAST(ShopOrderID AS integer)),0)+1", "tdSCOrders", "ShopID=947");
             var oAddress = new JObject(new JProperty("entity_id", lShopOrderID), new JProperty("firstname", "Erika"), new JProperty("lastname", "Muster"),
                 new JProperty("street", new JArray("Hauptstr. 1")), new JProperty("postcode", "10115"), new JProperty("city", "Berlin"), new JProperty("country_id", "DE"));
             oShop.Orders[lShopOrderID] = JObject.FromObject(new
