@@ -3790,3 +3790,19 @@ INSERT INTO tdSCShopProperties (ShopID, PropName, PropValue) VALUES (948, 'Produ
   (949, 'ProductExportVariantStandardVisibilityID', '98432def39fc4624b33213a56b8c944d') ON CONFLICT DO NOTHING;
 INSERT INTO tdSCCustomers (ShopID, ShopCustomerID, CustomerID) SELECT 948, 'a5b2d6e8f0134c6f9e1d2c3b4a596870', 9470
   WHERE NOT EXISTS (SELECT 1 FROM tdSCCustomers WHERE ShopID=948);
+-- Product 9481 with two colour variants, whose colour values the shop knows as options.
+INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, SalesUnit, Taxation) VALUES (9481, 'P-9481', 'Shirt', 'Stk', 'Stk', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopProducts (ProductID) VALUES (9481) ON CONFLICT DO NOTHING;
+INSERT INTO tdPriceListProducts (PriceListID, ProductID, VariantID, Quantity, Price) SELECT 947, 9481, 0, 0, 20
+  WHERE NOT EXISTS (SELECT 1 FROM tdPriceListProducts WHERE PriceListID=947 AND ProductID=9481);
+INSERT INTO tdProductVariants (VariantID, ProductID, VariantDesc) VALUES (94811, 9481, 'rot'), (94812, 9481, 'blau') ON CONFLICT DO NOTHING;
+INSERT INTO tdDimensionCombinations (VariantID, DimensionID, DimensionValueID) VALUES (94811, 948, 1), (94812, 948, 2) ON CONFLICT DO NOTHING;
+INSERT INTO tdSCDimensions (ShopID, DimensionID, ShopValue, ShopValueCode) SELECT 948, 948, 'c1a5e6f0b2d34e8f9a7b6c5d4e3f2a10', 'farbe'
+  WHERE NOT EXISTS (SELECT 1 FROM tdSCDimensions WHERE ShopID=948);
+INSERT INTO tdSCDimensionValues (ShopID, ShopDimensionID, DimensionValueID, Shopvalue) SELECT 948, 948, v, o
+  FROM (VALUES ('1', 'd0e1f2a3b4c5d6e7f8a9b0c1d2e3f401'), ('2', 'd0e1f2a3b4c5d6e7f8a9b0c1d2e3f402')) x(v, o) WHERE NOT EXISTS (SELECT 1 FROM tdSCDimensionValues WHERE ShopID=948);
+-- Catalog 948 (tree 0948.) holds product 9471, whose additional product is 9481.
+INSERT INTO tdProductCatalogs (CatalogID, CatalogTree) VALUES (948, '0948.') ON CONFLICT DO NOTHING;
+INSERT INTO tdProductCatalogProducts (CatalogID, ProductID) VALUES (948, 9471) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductProducts (MainProductID, SubProductID, RelationType) SELECT 9471, 9481, 1
+  WHERE NOT EXISTS (SELECT 1 FROM tdProductProducts WHERE MainProductID=9471 AND SubProductID=9481);

@@ -46,6 +46,45 @@ public class ShopwareConnectorTests
     }
 
     [Fact]
+    public void V6_4VariantsAreExportedUnderTheirParentWithTheirOptions()
+    {
+        var oClientInfo = goSession("wf00000000-0000-0000-0000-000000000089");
+        using (var oShop = goShop(oClientInfo, 948))
+        {
+            var oAdapter = new dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter.ProductAdapter(new RestService());
+            var oParent = oAdapter.Export(oClientInfo, null, 948, 9481);
+            Assert.True(oParent != null, msLastLog(oClientInfo, 948));
+            var aVariants = oShop.Of("product").Values.Where(p => (string)p["parentId"] == oParent.Id).ToList();
+            Assert.Equal(new[] { "P-9481.94811", "P-9481.94812" }, aVariants.Select(p => (string)p["productNumber"]).OrderBy(s => s));
+            Assert.Equal(new[] { "d0e1f2a3b4c5d6e7f8a9b0c1d2e3f401", "d0e1f2a3b4c5d6e7f8a9b0c1d2e3f402" },
+                oShop.Of("product-configurator-setting").Values.Select(c => (string)c["optionId"]).OrderBy(s => s));
+        }
+    }
+
+    [Fact]
+    public void V6_4ProductLinkBecomesACrossSellingOfItsMainProduct()
+    {
+        var oClientInfo = goSession("wf00000000-0000-0000-0000-000000000089");
+        using (var oShop = goShop(oClientInfo, 948))
+        {
+            foreach (int lProductID in new[] { 9471, 9481 })
+            {
+                var oLink = new ShopConnectorProduct();
+                oLink.oMember.set_Prop("ShopID", 948);
+                oLink.oMember.set_Prop("ProductID", lProductID);
+                oLink.oMember.set_Prop("ShopProductID", "a0000000000000000000000000" + lProductID.ToString("000000"));
+                oLink.bInsert(oClientInfo);
+                oShop.Of("product")[oLink.oMember.get_sProp("ShopProductID", "")] = new JObject(new JProperty("id", oLink.oMember.get_sProp("ShopProductID", "")));
+            }
+            var oAdapter = new dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter.ProductAdapter(new RestService());
+            Assert.True(oAdapter.ExportProductLinks(oClientInfo, 948, 948, 948, true), msLastLog(oClientInfo, 948));
+            var oCrossSelling = oShop.Of("product/a0000000000000000000000000009471/cross-sellings").Values.Single();
+            Assert.Equal("Zusatzartikel", (string)oCrossSelling["name"]);
+            Assert.Equal("a0000000000000000000000000009481", (string)oCrossSelling["assignedProducts"].Single()["productId"]);
+        }
+    }
+
+    [Fact]
     public void V6ProductIsExportedWithItsGrossPrice()
     {
         var oClientInfo = goSession("wf00000000-0000-0000-0000-000000000089");
