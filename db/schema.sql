@@ -3243,20 +3243,22 @@ CREATE TABLE IF NOT EXISTS tdSCShops (ShopID integer PRIMARY KEY, ShopDesc varch
   GuestCustomerID integer NOT NULL DEFAULT 0, SalesOrderImportCustomerConfig varchar(10), B2CB2BDifferentiationConfig integer NOT NULL DEFAULT 0,
   ProductPriceField integer NOT NULL DEFAULT 0, ImportOrderStateIDs varchar(255), OrderImportFromDate varchar(50),
   PaymentConditions integer NOT NULL DEFAULT 0, SalesOrderType integer NOT NULL DEFAULT 2);
-CREATE TABLE IF NOT EXISTS tdSCShopProperties (ShopID integer NOT NULL, PropName varchar(100) NOT NULL, PropValue varchar(500), PRIMARY KEY (ShopID, PropName));
+CREATE TABLE IF NOT EXISTS tdSCShopProperties (ShopID integer NOT NULL, PropertyName varchar(100) NOT NULL, PropertyValue varchar(500), PRIMARY KEY (ShopID, PropertyName));
 CREATE TABLE IF NOT EXISTS tdSCShopTypeVersions (ShopTypeVersionID integer PRIMARY KEY, ShopTypeID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSCShopLanguages (ShopID integer NOT NULL, LanguageID varchar(10) NOT NULL, ShopDefaultLanguage smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSCShopTaxTypes (ShopID integer NOT NULL, Taxation integer NOT NULL, ShopTaxType varchar(50));
 CREATE TABLE IF NOT EXISTS tdSCOrderStates (ShopID integer NOT NULL, OrderState integer NOT NULL, ShopOrderState varchar(50));
 CREATE TABLE IF NOT EXISTS tdSCProductProfiles (ProductProfileID integer PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0,
   PriceListID integer NOT NULL DEFAULT 0, LanguageID varchar(10));
-CREATE TABLE IF NOT EXISTS tdSCProductProfileProperties (ProductProfileID integer NOT NULL, PropName varchar(100) NOT NULL, PropValue varchar(500),
-  PRIMARY KEY (ProductProfileID, PropName));
+CREATE TABLE IF NOT EXISTS tdSCProductProfileProperties (ProductProfileID integer NOT NULL, PropertyName varchar(100) NOT NULL, PropertyValue varchar(500),
+  PRIMARY KEY (ProductProfileID, PropertyName));
 CREATE TABLE IF NOT EXISTS tdSCProductProfileFieldMappings (ProductProfileID integer NOT NULL, ShopField varchar(100), ProductField varchar(100));
 CREATE TABLE IF NOT EXISTS tdSCProducts (SCProductID integer PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0,
   VariantID integer NOT NULL DEFAULT 0, ShopProductID varchar(50), SyncDate timestamp);
 CREATE TABLE IF NOT EXISTS tdSCCatalogs (SCCatalogID integer PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0, CatalogID integer NOT NULL DEFAULT 0,
-  ShopCatalogID varchar(50));
+  ShopCatalogID varchar(50), ShopLevelParentID integer, ShopLevelParentPosition integer NOT NULL DEFAULT 0, SyncDate timestamp);
+ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS CatalogName varchar(100), ADD COLUMN IF NOT EXISTS CatalogDesc varchar(255);
+INSERT INTO tdProductCatalogs (CatalogID, CatalogTree, CatalogName) VALUES (947, '0947.', 'Werkzeug') ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdSCDimensions (ShopID integer NOT NULL DEFAULT 0, DimensionID integer NOT NULL DEFAULT 0, ShopValue varchar(50), ShopValueCode varchar(100));
 CREATE TABLE IF NOT EXISTS tdSCDimensionValues (ShopID integer NOT NULL DEFAULT 0, ShopDimensionID integer NOT NULL DEFAULT 0,
   DimensionValueID varchar(50), Shopvalue varchar(100));
@@ -3283,9 +3285,9 @@ ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ProductWidth numeric(19,4), ADD 
 CREATE TABLE IF NOT EXISTS tdSCProductGroups (ShopID integer NOT NULL, ProductGroupName varchar(100), ShopAttributeSetID integer NOT NULL DEFAULT 0);
 ALTER TABLE tdProductCatalogProducts ADD COLUMN IF NOT EXISTS ProductSortOrder integer NOT NULL DEFAULT 0;
 INSERT INTO tdSCShops (ShopID, ShopDesc, APIURL, APIUserName, APIPassword, ProductAssignmentField, SalesOrderImportCustomerConfig,
-  GuestCustomerUsage, GuestCustomerID) VALUES (947, 'Magento (Test)', 'http://127.0.0.1/rest/', 'admin', 'admin', 'ProductNumber', '1', 1, 9470)
+  GuestCustomerUsage, GuestCustomerID, RootCatalogID) VALUES (947, 'Magento (Test)', 'http://127.0.0.1/rest/', 'admin', 'admin', 'ProductNumber', '1', 1, 9470, 2)
   ON CONFLICT DO NOTHING;
-INSERT INTO tdSCShopProperties (ShopID, PropName, PropValue) VALUES (947, 'WebsiteID', '1'),
+INSERT INTO tdSCShopProperties (ShopID, PropertyName, PropertyValue) VALUES (947, 'WebsiteID', '1'),
   (947, 'PruductExportStandardAttributeSetID', '4'), (947, 'ProductExportStandardVisibilityID', '4') ON CONFLICT DO NOTHING;
 INSERT INTO tdSCShopTaxTypes (ShopID, Taxation, ShopTaxType) SELECT 947, 1, '2' WHERE NOT EXISTS (SELECT 1 FROM tdSCShopTaxTypes WHERE ShopID=947);
 INSERT INTO tdSCProductProfiles (ProductProfileID, ShopID, PriceListID, LanguageID) VALUES (947, 947, 947, 'DE') ON CONFLICT DO NOTHING;
@@ -3784,9 +3786,9 @@ INSERT INTO tdSCShopTaxProducts (ShopID, TaxID, ShopValue)
   SELECT s, 1, '6c3f9b2a51f94cf1b1d3c1a1c0b7e019' FROM (VALUES (948), (949)) v(s) WHERE NOT EXISTS (SELECT 1 FROM tdSCShopTaxProducts WHERE ShopID=s);
 INSERT INTO tdSCOrderStates (ShopID, OrderState, ShopOrderState) SELECT 948, 5, 'process' WHERE NOT EXISTS (SELECT 1 FROM tdSCOrderStates WHERE ShopID=948);
 INSERT INTO tdSCProductProfiles (ProductProfileID, ShopID, PriceListID, LanguageID) VALUES (948, 948, 947, 'DE'), (949, 949, 947, 'DE') ON CONFLICT DO NOTHING;
-INSERT INTO tdSCProductProfileProperties (ProductProfileID, PropName, PropValue) VALUES
+INSERT INTO tdSCProductProfileProperties (ProductProfileID, PropertyName, PropertyValue) VALUES
   (948, 'StorefrontID', '98432def39fc4624b33213a56b8c944d'), (949, 'StorefrontID', '98432def39fc4624b33213a56b8c944d') ON CONFLICT DO NOTHING;
-INSERT INTO tdSCShopProperties (ShopID, PropName, PropValue) VALUES (948, 'ProductExportVariantStandardVisibilityID', '98432def39fc4624b33213a56b8c944d'),
+INSERT INTO tdSCShopProperties (ShopID, PropertyName, PropertyValue) VALUES (948, 'ProductExportVariantStandardVisibilityID', '98432def39fc4624b33213a56b8c944d'),
   (949, 'ProductExportVariantStandardVisibilityID', '98432def39fc4624b33213a56b8c944d') ON CONFLICT DO NOTHING;
 INSERT INTO tdSCCustomers (ShopID, ShopCustomerID, CustomerID) SELECT 948, 'a5b2d6e8f0134c6f9e1d2c3b4a596870', 9470
   WHERE NOT EXISTS (SELECT 1 FROM tdSCCustomers WHERE ShopID=948);
@@ -3801,8 +3803,8 @@ INSERT INTO tdSCDimensions (ShopID, DimensionID, ShopValue, ShopValueCode) SELEC
   WHERE NOT EXISTS (SELECT 1 FROM tdSCDimensions WHERE ShopID=948);
 INSERT INTO tdSCDimensionValues (ShopID, ShopDimensionID, DimensionValueID, Shopvalue) SELECT 948, 948, v, o
   FROM (VALUES ('1', 'd0e1f2a3b4c5d6e7f8a9b0c1d2e3f401'), ('2', 'd0e1f2a3b4c5d6e7f8a9b0c1d2e3f402')) x(v, o) WHERE NOT EXISTS (SELECT 1 FROM tdSCDimensionValues WHERE ShopID=948);
--- Catalog 948 (tree 0948.) holds product 9471, whose additional product is 9481.
+-- Catalog 948 (tree 0948.) holds product 9481, whose additional product is 9471.
 INSERT INTO tdProductCatalogs (CatalogID, CatalogTree) VALUES (948, '0948.') ON CONFLICT DO NOTHING;
-INSERT INTO tdProductCatalogProducts (CatalogID, ProductID) VALUES (948, 9471) ON CONFLICT DO NOTHING;
-INSERT INTO tdProductProducts (MainProductID, SubProductID, RelationType) SELECT 9471, 9481, 1
-  WHERE NOT EXISTS (SELECT 1 FROM tdProductProducts WHERE MainProductID=9471 AND SubProductID=9481);
+INSERT INTO tdProductCatalogProducts (CatalogID, ProductID) VALUES (948, 9481) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductProducts (MainProductID, SubProductID, RelationType) SELECT 9481, 9471, 1
+  WHERE NOT EXISTS (SELECT 1 FROM tdProductProducts WHERE MainProductID=9481 AND SubProductID=9471);

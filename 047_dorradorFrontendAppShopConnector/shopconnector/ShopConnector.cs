@@ -82,7 +82,7 @@ namespace dorrador.FrontendApp.ShopConnector
         protected override string sKeyField { get { return "ShopID"; } }
     }
 
-    /// <summary>Named properties (PropName, PropValue) of a shop or a product profile.</summary>
+    /// <summary>Named properties (PropertyName, PropertyValue) of a shop or a product profile.</summary>
     public class ShopConnectorConfigProperties
     {
         public DynamicObject oMember { get; } = new DynamicObject();
@@ -91,9 +91,9 @@ namespace dorrador.FrontendApp.ShopConnector
 
         public bool bLoad(ClientInfo oClientInfo, int lID)
         {
-            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "PropName, PropValue", sTable, sKeyField + "=@ID", new QueryParams("ID", lID));
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "PropertyName, PropertyValue", sTable, sKeyField + "=@ID", new QueryParams("ID", lID));
             if (rs.EOF) return false;
-            for (; !rs.EOF; rs.MoveNext()) oMember.set_Prop(rs["PropName"].sValue, rs["PropValue"].sValue);
+            for (; !rs.EOF; rs.MoveNext()) oMember.set_Prop(rs["PropertyName"].sValue, rs["PropertyValue"].sValue);
             return true;
         }
     }

@@ -162,16 +162,23 @@ namespace dorrador.FrontendApp.ShopConnector
 
     public static class ShopConnectorCatalogFunctions
     {
-        /// <summary>The shop category of the parent catalog (the tree path's second-last entry), else the root.</summary>
+        /// <summary>The shop category of the parent catalog (the catalog whose tree is this tree without its last position), else the shop's root.</summary>
         public static int glGetShopCatalogParentID(ClientInfo oClientInfo, int lShopID, string sCatalogTree, int lCatalogID)
         {
-            var aTree = (sCatalogTree ?? "").Trim(';').Split(';');
-            int lParent = aTree.Length > 1 ? DataTypeFunctions.glCInt(aTree[aTree.Length - 2]) : 0;
+            string sTree = (sCatalogTree ?? "").TrimEnd('.');
             var oParams = new QueryParams("ShopID", lShopID);
-            oParams.AddParam("CatalogID", lParent);
-            int lShopParent = DataMethods.glGetDBValuePQ(oClientInfo, "ShopCatalogID", "tdSCCatalogs", "ShopID=@ShopID AND CatalogID=@CatalogID", oParams, 0);
+            oParams.AddParam("ParentTree", sTree.Contains(".") ? sTree.Substring(0, sTree.LastIndexOf('.') + 1) : "");
+            int lShopParent = DataMethods.glGetDBValuePQ(oClientInfo, "sc.ShopCatalogID", "tdSCCatalogs sc INNER JOIN tdProductCatalogs pc ON pc.CatalogID=sc.CatalogID",
+                "sc.ShopID=@ShopID AND pc.CatalogTree=@ParentTree", oParams, 0);
             if (lShopParent == 0) lShopParent = DataMethods.glGetDBValuePQ(oClientInfo, "RootCatalogID", "tdSCShops", "ShopID=@ShopID", oParams, 0);
             return lShopParent;
+        }
+
+        /// <summary>The catalog's position on its level: the last position of its tree, e.g. 0001.0003. gives 3.</summary>
+        public static int glGetCatalogLevelPosition(string sCatalogTree)
+        {
+            var aTree = (sCatalogTree ?? "").TrimEnd('.').Split('.');
+            return DataTypeFunctions.glCInt(aTree[aTree.Length - 1]);
         }
 
         /// <summary>The tree path of the next catalog on the same level (last position + 1), e.g. 0001.0003. gives 0001.0004.</summary>
@@ -181,11 +188,6 @@ namespace dorrador.FrontendApp.ShopConnector
             string sLast = aTree[aTree.Length - 1];
             aTree[aTree.Length - 1] = (DataTypeFunctions.glCInt(sLast) + 1).ToString().PadLeft(sLast.Length, '0');
             return string.Join(".", aTree) + ".";
-        }
-
-        public static int glGetCatalogLevelPosition(string sCatalogTree)
-        {
-            return (sCatalogTree ?? "").Trim(';').Split(';').Length;
         }
     }
 

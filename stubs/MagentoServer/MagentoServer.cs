@@ -17,6 +17,7 @@ namespace MagentoServer
         readonly HttpListener moListener = new HttpListener();
         public readonly Dictionary<string, JObject> Products = new Dictionary<string, JObject>();
         public readonly Dictionary<int, JObject> Orders = new Dictionary<int, JObject>();
+        public readonly Dictionary<int, JObject> Categories = new Dictionary<int, JObject>();
         public string Token = "stand-in-token";
         public string BaseUrl { get; }
 
@@ -62,6 +63,13 @@ namespace MagentoServer
                 oProduct["id"] = Products.TryGetValue(sSku, out var oOld) ? oOld["id"] : Products.Count + 1;
                 Products[sSku] = oProduct;
                 return oProduct.ToString();
+            }
+            if (sMethod == "POST" && Regex.IsMatch(sPath, "^categories(/0)?$"))
+            {
+                var oCategory = (JObject)JObject.Parse(sBody)["category"];
+                oCategory["id"] = Categories.Count + 3;
+                Categories[(int)oCategory["id"]] = oCategory;
+                return oCategory.ToString();
             }
             if ((m = Regex.Match(sPath, "^products/([^/]+)$")).Success && Products.ContainsKey(m.Groups[1].Value))
             {

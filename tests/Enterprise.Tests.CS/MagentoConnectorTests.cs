@@ -43,4 +43,23 @@ public class MagentoConnectorTests
             Assert.Equal(23.8m, DataMethods.gcGetDBValue(oClientInfo, "OrderSumGross", "tdSalesOrders", "OrderID=" + lOrderID));
         }
     }
+
+    [Fact]
+    public void CatalogIsExportedAsACategoryUnderTheShopsRoot()
+    {
+        var oClientInfo = goSession();
+        using (var oShop = new MagentoServer.MagentoServer())
+        {
+            DataMethods2.glDBExecutePQ(oClientInfo, "UPDATE tdSCShops SET APIURL=@URL WHERE ShopID=947", new QueryParams("URL", oShop.BaseUrl));
+            DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdSCCatalogs WHERE ShopID=@ShopID", new QueryParams("ShopID", 947));
+            var oParams = new dorrador.Sys.Tools.DynamicObject();
+            oParams.set_Prop("ShopID", 947);
+            oParams.set_Prop("CatalogID", 947);
+            int lCategoryID = new Magento().glExportCatalog(oClientInfo, oParams);
+            Assert.True(lCategoryID > 0, DataMethods.gsGetDBValue(oClientInfo, "LogMessage", "tdSCLogging", "ShopID=947 ORDER BY LogID DESC"));
+            Assert.Equal("Werkzeug", (string)oShop.Categories[lCategoryID]["name"]);
+            Assert.Equal(2, (int)oShop.Categories[lCategoryID]["parent_id"]);
+            Assert.Equal(lCategoryID.ToString(), DataMethods.gsGetDBValue(oClientInfo, "ShopCatalogID", "tdSCCatalogs", "ShopID=947 AND CatalogID=947"));
+        }
+    }
 }

@@ -78,9 +78,9 @@ public class ShopwareConnectorTests
             }
             var oAdapter = new dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter.ProductAdapter(new RestService());
             Assert.True(oAdapter.ExportProductLinks(oClientInfo, 948, 948, 948, true), msLastLog(oClientInfo, 948));
-            var oCrossSelling = oShop.Of("product/a0000000000000000000000000009471/cross-sellings").Values.Single();
+            var oCrossSelling = oShop.Of("product/a0000000000000000000000000009481/cross-sellings").Values.Single();
             Assert.Equal("Zusatzartikel", (string)oCrossSelling["name"]);
-            Assert.Equal("a0000000000000000000000000009481", (string)oCrossSelling["assignedProducts"].Single()["productId"]);
+            Assert.Equal("a0000000000000000000000000009471", (string)oCrossSelling["assignedProducts"].Single()["productId"]);
         }
     }
 
