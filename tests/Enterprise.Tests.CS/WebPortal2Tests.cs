@@ -233,4 +233,43 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
             DataMethods2.glDBDelete(oClientInfo, "tdRatings", "EntityID=2000");
         }
     }
+    [Fact]
+    public void CheckoutTurnsTheCartIntoASalesOrder()
+    {
+        var oClientInfo = goSession();
+        var oPortal = new PortalInfo(oClientInfo, 1, null);
+        int lCartID = dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.glCreateShoppingCart(oPortal);
+        // The cart at the customer's price: the payment's amount is the order's sum.
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPShoppingCartPos (PosID, ShoppingCartID, ProductID, Name1, Quantity, Price, PriceS, Unit, CouponNumberID) VALUES (8402, " + lCartID + ", 9471, 'Schraube', 3, 10, 30, 'Stk', NULL)");
+        dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, lCartID);
+        using (var oServer = new PayPalServer.PayPalServer())
+        {
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsUserPreferences WHERE Preference='BasePayPal_URL'");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsUserPreferences (Preference, UserName, PrefValue) VALUES ('BasePayPal_URL', '*', '" + oServer.BaseUrl + "')");
+            int lOrderID = 0;
+            try
+            {
+                oClientInfo.oErrors.bClear();
+                var osHTML = new FastString();
+                Assert.True(goPage(oClientInfo, 82, "PayerID=PAYER-1").bDrawElements(osHTML, 0));
+                Assert.Contains("id=\"PPPlusExecute\"", osHTML.sString);
+                Assert.True(goPage(oClientInfo, 82, "").bExecuteCommand(821));
+                lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID + " AND CartType=4");
+                Assert.NotEqual(0, lOrderID);
+                Assert.Equal(3m, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" + lOrderID + " AND ProductID=9471"));
+                Assert.Equal("SALE-PAY-1", DataMethods.gsGetDBValue(oClientInfo, "PaymentRefInfo", "tdSalesOrders", "OrderID=" + lOrderID));
+                Assert.Equal("approved", (string)oServer.Payments["PAY-1"]["state"]);
+            }
+            finally
+            {
+                oClientInfo.oErrors.bClear();
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsUserPreferences WHERE Preference='BasePayPal_URL'");
+                dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, 0);
+                DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCartPos", "ShoppingCartID=" + lCartID);
+                DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCarts", "ShoppingCartID=" + lCartID);
+                DataMethods2.glDBDelete(oClientInfo, "tdSalesOrderPos", "OrderID=" + lOrderID);
+                DataMethods2.glDBDelete(oClientInfo, "tdSalesOrders", "OrderID=" + lOrderID);
+            }
+        }
+    }
 }

@@ -59,9 +59,10 @@ namespace dorrador.FrontendApp.WebPortal.Shop
             DataMethods2.glDBExecutePQ(oPortalInfo.oClientInfo, "UPDATE tdWPShoppingCarts SET OrderID=@OrderID, CartType=@CartType WHERE ShoppingCartID=@ShoppingCartID", oParams);
         }
 
-        /// <summary>Prints the order's document (print form or SmartReport) into the archive on a background thread.</summary>
+        /// <summary>Prints the order's document (print form or SmartReport) into the archive on a background thread, with its own copy of the session (a ClientInfo's connection is not shared between threads).</summary>
         public static bool gbCreateSalesOrderArchiveDocumentAsync(ClientInfo oClientInfo, int lShopID, int lOrderID, int lPrintFormID, int lSmartReportID)
         {
+            oClientInfo = ClientLogin.goGetClientInfoCopy(oClientInfo);
             var oThread = new Thread(() => ToolFunctions.glCreateOrderDocument(oClientInfo, lOrderID, lPrintFormID, ToolFunctions.wfEnumOrderType.Sales, true, "", "", "", true, "", lSmartReportID));
             oThread.IsBackground = true;
             oThread.Start();
