@@ -3577,8 +3577,8 @@ ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS MatchcodeAdd varchar(50),
   ADD COLUMN IF NOT EXISTS StockNotification numeric(19,4) NOT NULL DEFAULT 0;
 ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS NoPriceText varchar(255),
   ADD COLUMN IF NOT EXISTS OnlyB2B smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS HotTopic smallint NOT NULL DEFAULT 0;
-INSERT INTO tdProducts (ProductID, ProductNumber, ProductGroup, Name1, BaseUnit, ProductType) VALUES
-  (1401, 'WS-1401', 'WS14', 'Webshop Lampe', 'Stk', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, ProductGroup, Name1, BaseUnit, ProductType, Taxation) VALUES
+  (1401, 'WS-1401', 'WS14', 'Webshop Lampe', 'Stk', 1, 1) ON CONFLICT DO NOTHING;
 INSERT INTO tdWebShopProducts (ProductID) VALUES (1401) ON CONFLICT DO NOTHING;
 -- The shop's price list (shop property 3) in euro with the product's price, and what pricing
 -- reads of a price list (replacement and promotion lists, base list, validity).
@@ -3595,6 +3595,43 @@ INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14,
 CREATE TABLE IF NOT EXISTS tdWebShopStyles (WebShopID integer NOT NULL, StyleName varchar(100) NOT NULL, StyleProperty varchar(100) NOT NULL,
   StylePropertyValue varchar(255), PRIMARY KEY (WebShopID, StyleName, StyleProperty));
 CREATE TABLE IF NOT EXISTS tdWebshopAttributes (WebShopID integer NOT NULL, AttributeName varchar(100) NOT NULL, PRIMARY KEY (WebShopID, AttributeName));
+-- What placing the order (final page, "cmdThanks") reads: a country's default customer, the
+-- shop's shipment conditions and the shipment and payment fees per country.
+ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS DefaultCustomer integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdWebshopShipment (WebShopID integer NOT NULL, ShipmentCondName varchar(50) NOT NULL, PRIMARY KEY (WebShopID, ShipmentCondName));
+CREATE TABLE IF NOT EXISTS tdShipmentCountries (ShipmentCondName varchar(50) NOT NULL, CountryID varchar(10) NOT NULL, PRIMARY KEY (ShipmentCondName, CountryID));
+CREATE TABLE IF NOT EXISTS tdShipmentCountryPrices (ShipmentCondName varchar(50) NOT NULL, CountryID varchar(10) NOT NULL, PriceType smallint NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPaymentConditionCountries (ConditionID integer NOT NULL, CountryID varchar(10) NOT NULL, PriceType smallint NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ConditionID, CountryID));
+-- Shop 14 offers payment on invoice (condition 1401).
+CREATE TABLE IF NOT EXISTS tdWebShopPaymentConditions (WebShopID integer NOT NULL, ConditionID integer NOT NULL, PRIMARY KEY (WebShopID, ConditionID));
+INSERT INTO tdCollectionTypes (CollectionTypeID, CollectionTypeDesc) VALUES ('RE14', 'Rechnung') ON CONFLICT DO NOTHING;
+INSERT INTO tdPaymentConditions (ConditionID, ConditionDesc, CollectionType, PaymentTarget) VALUES (1401, '14 Tage netto', 'RE14', 14) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopPaymentConditions (WebShopID, ConditionID) VALUES (14, 1401) ON CONFLICT DO NOTHING;
+-- The shop's visitor log, and the template customer (with address) each new web-shop buyer is
+-- copied from.
+CREATE TABLE IF NOT EXISTS tsWebshopLog (ClientID varchar(50) NOT NULL, LoginDate timestamp NOT NULL, WebshopID integer NOT NULL DEFAULT 0,
+  CustomerID integer NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0);
+INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, Country) VALUES (1401, 'A-1401', 'Webshop-Vorlage', 'DE') ON CONFLICT DO NOTHING;
+INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID) VALUES (1401, 1401, 'K-1401', 'EUR', 0, 1, 'DE', 1401) ON CONFLICT DO NOTHING;
+INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Template_WebShopCustomer', '1401') ON CONFLICT DO NOTHING;
+-- The EU countries where a new buyer's taxation follows his VAT id.
+CREATE TABLE IF NOT EXISTS tdTaxEUCountries (CountryID varchar(10) PRIMARY KEY);
+-- Web orders of shop 14 become sales orders of type 2 ('Auftrag', shop property 38).
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 38, '2') ON CONFLICT DO NOTHING;
+-- Extra order-mail recipients by product number prefix or product group.
+CREATE TABLE IF NOT EXISTS tdWebShopEMails (ProductNumberPrefix varchar(50), ProductGroup varchar(50), EMailAddress varchar(255));
+-- What a sales-order position of a product reads of its customer's product group terms.
+CREATE TABLE IF NOT EXISTS tdProductGroupCustomers (CustomerID integer NOT NULL, ProductGroup varchar(50) NOT NULL, Discount numeric(19,4) NOT NULL DEFAULT 0,
+  PriceListID integer NOT NULL DEFAULT 0, PRIMARY KEY (CustomerID, ProductGroup));
+ALTER TABLE tdCustomerDivisionData ADD COLUMN IF NOT EXISTS Pricelist integer NOT NULL DEFAULT 0;
+ALTER TABLE tdPriceLists ADD COLUMN IF NOT EXISTS GrossTaxKey integer NOT NULL DEFAULT 0;
+-- The support address the order mail falls back to.
+INSERT INTO tsSettings (Setting, SettingValue) VALUES ('EMail_Support', 'support14@example.org') ON CONFLICT DO NOTHING;
+-- The shop's texts (memos) by type and language, e.g. the thanks text.
+CREATE TABLE IF NOT EXISTS tdWebShopMemoReference (WebShopID integer NOT NULL, MemoType integer NOT NULL, MemoID integer NOT NULL, MemoPos integer NOT NULL DEFAULT 0,
+  Language varchar(10));
 
 -- 114 BusinessTasks.PrintServices.OrderMailing: the order-mailing batch by its process name, the
 -- mailing log it writes (one batch per run, one row per order), and mail template 11401 (sender

@@ -3,8 +3,9 @@ Imports dorrador.Sys.Data
 Imports dorrador.FrontendApp.Webshop.ASPWebshop
 
 ' 014 web shop: the product list of shop 14 for group WS14 shows product 1401 (language D) with its
-' quantity field, and the visitor puts 2 of it into his cart ("cmdAdd" with that field): the cart,
-' kept in his client values, holds them at the shop price list's 12.50 with 19% tax.
+' quantity field, and the visitor (a domestic end customer, tax 1) puts 2 of it into his cart
+' ("cmdAdd" with that field): the cart, kept in his client values, holds them at the shop price
+' list's 12.50 with 19% tax.
 Public Class ASPWebshopTests
 
     <Fact>
@@ -13,11 +14,12 @@ Public Class ASPWebshopTests
         oItem.oClientInfo = goSession("wf00000000-0000-0000-0000-000000000001")
         oItem.lShopID = 14
         oItem.sLanguage = "D"
+        oItem.lCustomerTax = 1
         oItem.colFormParameter = New dorrador.Sys.Tools.Collection
         oItem.sHTMLDetailProductListEntryCache = "@" & ASPWebShopEnum.wfEnumTextShopTypes.wfTextProductName1 & "@ @" & ASPWebShopEnum.wfEnumTextShopTypes.wfTextBasket & "@"
         oItem.sGroup = "WS14"
         oItem.sParam = "WS14"
-        ClientValues.gbClearClientValue(oItem.oClientInfo, oItem.wfClientValueProducts)
+        ClientValues.gbClearClientValue(oItem.oClientInfo, "WebShop%")
 
         Dim sList = ASPWebShopProductList.gsGetProducts(oItem, False, 0, 0)
         Assert.True(sList.Contains("Webshop Lampe"), oItem.oClientInfo.oErrors.sErrText())
@@ -30,5 +32,52 @@ Public Class ASPWebshopTests
         ASPWebShopShoppingCart.gsGetDetail(oItem)
         Dim sCart = ClientValues.gsGetClientValue(oItem.oClientInfo, oItem.wfClientValueProducts, "")
         Assert.Contains("<ProductID>1401;</ProductID><Quantity>2</Quantity><Productname>Webshop Lampe</Productname><Price>14.88</Price>", sCart)
+    End Sub
+
+    ' One request of the visitor: the posted form fields, the shop's action from them, the cart page.
+    Private Shared Function msPost(ByVal oItem As ASPWebShopItem, ParamArray asFields() As String) As String
+        oItem.colFormParameter = New dorrador.Sys.Tools.Collection
+        For i = 0 To asFields.Length - 1 Step 2
+            oItem.colFormParameter.Add(New ASPWebShopFormParam With {.sKey = asFields(i), .sValue = asFields(i + 1)}, asFields(i))
+        Next
+        ASPShopAction.gSetRunAction(oItem)
+        Return ASPWebShopShoppingCart.gsGetDetail(oItem)
+    End Function
+
+    ' A new visitor of shop 14 who has put 2 of product 1401 into his cart.
+    Private Shared Function moVisitorWithCart() As ASPWebShopItem
+        Dim oItem As New ASPWebShopItem With {.lShopID = 14, .sLanguage = "D", .sGroup = "WS14", .lCustomerTax = 1}
+        oItem.oClientInfo = goSession("wf00000000-0000-0000-0000-000000000001")
+        ClientValues.gbClearClientValue(oItem.oClientInfo, "WebShop%")
+        msPost(oItem, oItem.wfShoppingCartAdd, "OK", "ProductID1401", "2", "HIDDEN1401", "Webshop Lampe")
+        Return oItem
+    End Function
+
+    ' He enters his address (page 6), chooses payment on invoice (page 7) and sends the order from
+    ' the final page (8, "cmdThanks"): a new customer's sales order holds the product, the thanks
+    ' page names its number, and sending the final page once more places no second order.
+    <Fact>
+    Public Sub FinalPageSendsTheCartAsASalesOrder()
+        Dim oItem = moVisitorWithCart()
+        msPost(oItem, oItem.wfShoppingCartPayment, "OK", "HIDDENCurrentAction", "6", "cboAddressTitel", "Herr", "txtName1", "Max Kunde",
+               "txtStreet", "Hauptstr. 1", "txtPostalCode", "10115", "txtCity", "Berlin", "cboCountries", "DE")
+        Dim sFinal = msPost(oItem, oItem.wfShoppingCartFinal, "OK", "HIDDENCurrentAction", "7", "optPayment", "1401")
+        Assert.Contains("name=""" & oItem.wfShoppingCartThanks & """", sFinal)
+        Dim sThanks = msPost(oItem, oItem.wfShoppingCartThanks, "OK", "HIDDENCurrentAction", "8", "cboMail", "1")
+        Assert.True(oItem.lOrderID > 0, oItem.sErrMessage & oItem.oClientInfo.oErrors.sErrText())
+        Assert.Contains(DataMethods.gsGetDBValue(oItem.oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" & oItem.lOrderID), sThanks)
+        Assert.Equal(2D, DataMethods.gcGetDBValue(oItem.oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" & oItem.lOrderID & " AND ProductID=1401"))
+        Dim lOrders = DataMethods.glGetDBValue(oItem.oClientInfo, "count(*)", "tdSalesOrders", "1=1")
+        msPost(oItem, oItem.wfShoppingCartThanks, "OK", "HIDDENCurrentAction", "8", "cboMail", "1")
+        Assert.Equal(lOrders, DataMethods.glGetDBValue(oItem.oClientInfo, "count(*)", "tdSalesOrders", "1=1"))
+    End Sub
+
+    ' An address without a name is refused at the address step with the shop's message.
+    <Fact>
+    Public Sub AddressWithoutNameIsRefused()
+        Dim oItem = moVisitorWithCart()
+        msPost(oItem, oItem.wfShoppingCartPayment, "OK", "HIDDENCurrentAction", "6", "cboAddressTitel", "Herr",
+               "txtStreet", "Hauptstr. 1", "txtPostalCode", "10115", "txtCity", "Berlin", "cboCountries", "DE")
+        Assert.Equal("Das Feld 'Name' muss ausgefüllt werden.", oItem.oAddressInfo.sMsg)
     End Sub
 End Class
