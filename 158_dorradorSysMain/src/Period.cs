@@ -11,10 +11,10 @@ namespace dorrador.Sys.Main
     public class Period
     {
         /// <summary>
-        /// First (bStart) or last day of the period; without a tdPeriods row the calendar month
-        /// of the period number.
+        /// First (bStart) or, by default, last day of the period; without a tdPeriods row the
+        /// calendar month of the period number.
         /// </summary>
-        public static DateTime gdtPeriod2Date(ClientInfo oClientInfo, int lPeriod, bool bStart = true)
+        public static DateTime gdtPeriod2Date(ClientInfo oClientInfo, int lPeriod, bool bStart = false)
         {
             DateTime dtDate = DataMethods.gdtGetDBValuePQ(oClientInfo, bStart ? "StartDate" : "EndDate", "tdPeriods", "Period=@Period",
                 new QueryParams("Period", lPeriod), DateTime.MinValue);

@@ -44,10 +44,11 @@ Public Class ASPWebshopTests
         Return ASPWebShopShoppingCart.gsGetDetail(oItem)
     End Function
 
-    ' A new visitor of shop 14 who has put 2 of product 1401 into his cart.
+    ' A new visitor of shop 14 who has put 2 of product 1401 into his cart, in a session with
+    ' today's booking date, as a login leaves it (the order is booked into today's period).
     Private Shared Function moVisitorWithCart() As ASPWebShopItem
         Dim oItem As New ASPWebShopItem With {.lShopID = 14, .sLanguage = "D", .sGroup = "WS14", .lCustomerTax = 1}
-        oItem.oClientInfo = goSession("wf00000000-0000-0000-0000-000000000001")
+        oItem.oClientInfo = goSession("wf00000000-0000-0000-0000-000000000089")
         ClientValues.gbClearClientValue(oItem.oClientInfo, "WebShop%")
         msPost(oItem, oItem.wfShoppingCartAdd, "OK", "ProductID1401", "2", "HIDDEN1401", "Webshop Lampe")
         Return oItem
