@@ -45,11 +45,13 @@ Public Class ASPWebshopTests
     End Function
 
     ' A new visitor of shop 14 who has put 2 of product 1401 into his cart, in a session with
-    ' today's booking date, as a login leaves it (the order is booked into today's period).
+    ' today's booking date, as a login leaves it (the order is booked into today's period); his
+    ' tax and prices are the template customer's, as the shop's page sets them.
     Private Shared Function moVisitorWithCart() As ASPWebShopItem
-        Dim oItem As New ASPWebShopItem With {.lShopID = 14, .sLanguage = "D", .sGroup = "WS14", .lCustomerTax = 1}
+        Dim oItem As New ASPWebShopItem With {.lShopID = 14, .sLanguage = "D", .sGroup = "WS14"}
         oItem.oClientInfo = goSession("wf00000000-0000-0000-0000-000000000089")
         ClientValues.gbClearClientValue(oItem.oClientInfo, "WebShop%")
+        ASPWebShopShoppingCart.gbSetTaxInformation(oItem, 1401)
         msPost(oItem, oItem.wfShoppingCartAdd, "OK", "ProductID1401", "2", "HIDDEN1401", "Webshop Lampe")
         Return oItem
     End Function
@@ -68,6 +70,8 @@ Public Class ASPWebshopTests
         Assert.True(oItem.lOrderID > 0, oItem.sErrMessage & oItem.oClientInfo.oErrors.sErrText())
         Assert.Contains(DataMethods.gsGetDBValue(oItem.oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" & oItem.lOrderID), sThanks)
         Assert.Equal(2D, DataMethods.gcGetDBValue(oItem.oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" & oItem.lOrderID & " AND ProductID=1401"))
+        ' 2 at the net price 12.50 of the shop's price list plus 19% tax.
+        Assert.Equal(29.75D, DataMethods.gcGetDBValue(oItem.oClientInfo, "OrderSumGross", "tdSalesOrders", "OrderID=" & oItem.lOrderID))
         Dim lOrders = DataMethods.glGetDBValue(oItem.oClientInfo, "count(*)", "tdSalesOrders", "1=1")
         msPost(oItem, oItem.wfShoppingCartThanks, "OK", "HIDDENCurrentAction", "8", "cboMail", "1")
         Assert.Equal(lOrders, DataMethods.glGetDBValue(oItem.oClientInfo, "count(*)", "tdSalesOrders", "1=1"))
