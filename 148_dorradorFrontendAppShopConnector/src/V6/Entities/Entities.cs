@@ -38,7 +38,5 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Entities.Media
     {
         [JsonProperty("id")] public string Id { get; set; }
         [JsonProperty("mediaFolderId")] public string MediaFolderId { get; set; }
-        [JsonProperty("fileName")] public string FileName { get; set; }
-        [JsonProperty("fileExtension")] public string FileExtension { get; set; }
     }
 }
