@@ -64,7 +64,8 @@ CREATE TABLE tsUsers (
   UserPwd           varchar(255),
   LastPwdChangeDate timestamp,
   MasterUser        varchar(50),
-  NoAutoLogoff      smallint NOT NULL DEFAULT 0
+  NoAutoLogoff      smallint NOT NULL DEFAULT 0,
+  UserLanguage      varchar(10)
 );
 
 CREATE TABLE tsUserPwdHistory (
@@ -173,8 +174,18 @@ CREATE TABLE tsPlaceholders (
   PlaceholderRelFieldValueTyp integer NOT NULL DEFAULT 0,
   PlaceholderRelDestTyp       integer NOT NULL DEFAULT 0,
   PlaceholderRelDestTable     varchar(255),
-  PlaceholderRelDestField     varchar(255)
+  PlaceholderRelDestField     varchar(255),
+  PlaceholderDesc             varchar(255),
+  PartnerID                   varchar(50),
+  ModuleID                    varchar(50),
+  Displayed                   smallint NOT NULL DEFAULT 0,
+  Newsletter                  smallint NOT NULL DEFAULT 0
 );
+
+-- The program's constants (GeneralProperties.gvntGetSysConstant) and the descriptions of table
+-- columns (Dictionary.gsGetDBFieldDescription).
+CREATE TABLE tsSysConstants (ConstantName varchar(100) PRIMARY KEY, ConstantValue text);
+CREATE TABLE tsDBFieldDescriptions (TableName varchar(255), FieldName varchar(255), FieldDesc varchar(255), PRIMARY KEY (TableName, FieldName));
 
 -- ---------------------------------------------------------------------------------------------
 -- 159 Sys.Permissions: base data, task permissions, user groups, add-in modules
@@ -209,6 +220,40 @@ CREATE TABLE tsUserGroupMembers (
   PRIMARY KEY (UserGroup, MemberName, MemberType)
 );
 
+-- With UsePermissions on, a user's rights per division, financial year and dialog field, and the
+-- entity permissions; a right not set is allowed (DefaultAllowed), one set to FORBIDDEN (2) denies.
+-- The administrator (AdminUser) keeps every right.
+CREATE TABLE tsSecDivisionPermissionUsers (DivisionNr integer, UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  UserRight integer NOT NULL DEFAULT 0, PRIMARY KEY (DivisionNr, UserName, UserType));
+CREATE TABLE tsSecYearPermissionUsers (FinancialYear integer, UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  UserRight integer NOT NULL DEFAULT 0, PRIMARY KEY (FinancialYear, UserName, UserType));
+CREATE TABLE tsSecFieldPermissions (PermissionName varchar(255) PRIMARY KEY, PermissionTree varchar(255), PermissionDesc varchar(255));
+CREATE TABLE tsSecFieldPermissionUsers (PermissionName varchar(255), UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  DivisionNr integer NOT NULL DEFAULT 0, UserRightRead integer NOT NULL DEFAULT 0, UserRightUpdate integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (PermissionName, UserName, UserType, DivisionNr));
+CREATE TABLE tsSecRecordPermissions (EntityID integer, FieldName varchar(100), UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  CheckPermissions smallint NOT NULL DEFAULT 0, CheckDenyPermissions smallint NOT NULL DEFAULT 0, PRIMARY KEY (EntityID, FieldName, UserName, UserType));
+CREATE TABLE tsSecRecordWritePermissions (EntityID integer, FieldName varchar(100), UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  CheckPermissions smallint NOT NULL DEFAULT 0, CheckDenyPermissions smallint NOT NULL DEFAULT 0, PRIMARY KEY (EntityID, FieldName, UserName, UserType));
+CREATE TABLE IF NOT EXISTS tsEntityPermissions (EntityID integer, FieldName varchar(100), PermissionDesc varchar(255), ReferenceEntity varchar(100),
+  Edition varchar(255), FieldType integer NOT NULL DEFAULT 0, PRIMARY KEY (EntityID, FieldName));
+CREATE TABLE IF NOT EXISTS tsEntityMethods (EntityName varchar(100), MethodName varchar(100), MethodIndex integer NOT NULL DEFAULT 0,
+  MethodDesc varchar(255), Edition varchar(255), NotEdition varchar(255), PartnerID varchar(50), ModuleID varchar(50),
+  ShowInBaseDialog smallint NOT NULL DEFAULT 0, ShowInContext smallint NOT NULL DEFAULT 0, PRIMARY KEY (EntityName, MethodName));
+CREATE TABLE IF NOT EXISTS tsTabModules (ModuleName varchar(100) PRIMARY KEY, ModuleDesc varchar(255), ImageName varchar(255),
+  PagePath varchar(255), WindowOpenType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tsPhoneModules (ModuleName varchar(100) PRIMARY KEY, ModuleDesc varchar(255), ParentModule varchar(100),
+  ShowIndex integer NOT NULL DEFAULT 0);
+INSERT INTO tsSecBaseData (PropertyName, PropertyValue) VALUES ('UsePermissions', '-1'), ('DefaultAllowed', '-1');
+
+-- 008 the user-permission report (server process UserPermissions): one row a right of the user
+-- or group asked for, kept per reporting user.
+CREATE TABLE tsTempUserPermissions (EntryID integer PRIMARY KEY, ReportingUser varchar(50), PermType varchar(50), PermTypeDesc varchar(255),
+  UserInitials varchar(50), UserType integer NOT NULL DEFAULT 0, UserDesc varchar(255), PermissionName varchar(255),
+  PermissionDesc varchar(255), PermissionValueDesc varchar(500), DivisionNr integer NOT NULL DEFAULT 0);
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize)
+VALUES ('UserPermissions', 'dorraDor.FrontendSystem.Permission', 'dorraDor.FrontendSystem.Permission.UserPermissionsServerProcess', 1);
+
 CREATE TABLE tsAddInModules (
   PartnerID       varchar(50),
   ModuleID        varchar(50),
@@ -228,6 +273,12 @@ CREATE TABLE tsDocumentTypes (
   DocumentExtension   varchar(20),
   ShowAsHTML          smallint NOT NULL DEFAULT 0
 );
+
+-- A personal document folder's owner (DocPermissions.gbCheckFolderPermission) and the users given
+-- a document (gbDelPermUser).
+CREATE TABLE tdDocumentGroupsPersonal (GroupID integer PRIMARY KEY, UserInitials varchar(50));
+CREATE TABLE tdDocumentPermissionUsers (DocumentID integer, UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  Permission integer NOT NULL DEFAULT 0, PRIMARY KEY (DocumentID, UserName, UserType));
 
 CREATE TABLE tdDocuments (
   DocumentID       integer PRIMARY KEY,
@@ -361,7 +412,8 @@ CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, Product
 -- Rows: the database, its administrator and one client session as a successful login leaves
 -- them (License.gbCreateClientInfo and gbSetClientInfoDatabase build the packed ClientInfo:
 -- tab-separated system, data and global connections, division, booking date, period, user,
--- language, status 2 = connected, data source type 0 and version 70).
+-- language, status 2 = connected, data source type 0 and version 70; Tools.gbLogin sets the
+-- booking date to today and the period to today's, year * 1000 + month without a tdPeriods row).
 -- The administrator's password is "admin" (UserPwd's hash of it).
 -- ---------------------------------------------------------------------------------------------
 INSERT INTO tsDatabases (DatabaseName, ServerName, DBName) VALUES ('enterprise', 'pgsql:127.0.0.1', 'enterprise');
@@ -372,7 +424,7 @@ INSERT INTO tsSecBaseData (PropertyName, PropertyValue) VALUES ('AdminUser', 'AD
 
 INSERT INTO tsClients (ClientID, FirstAccess, LastAccess, UserInitials, ClientInfo)
 SELECT 'wf00000000-0000-0000-0000-000000000001', LOCALTIMESTAMP, LOCALTIMESTAMP, 'ADM',
-       concat_ws(chr(9), c, c, c, '1', '', '0', 'ADM', 'DE', '2', '0', '70', '', '')
+       concat_ws(chr(9), c, c, c, '1', to_char(CURRENT_DATE, 'YYYYMMDD'), (EXTRACT(YEAR FROM CURRENT_DATE) * 1000 + EXTRACT(MONTH FROM CURRENT_DATE))::integer, 'ADM', 'DE', '2', '0', '70', '', '')
 FROM (SELECT 'Provider=SQLOLEDB;Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise' AS c) s;
 
 -- ---------------------------------------------------------------------------------------------
@@ -978,8 +1030,37 @@ INSERT INTO tsUserGroupMembers (UserGroup, MemberName, MemberType) VALUES ('WO00
 INSERT INTO tsDatabaseUsers (UserInitials, UserName) VALUES ('ADM', 'Administrator'), ('EMP', 'Employee') ON CONFLICT DO NOTHING;
 INSERT INTO tsDataCombo (DataComboName, SourceQuery) VALUES
   ('AspToolsUsers', 'SELECT UserInitials, UserName FROM tsUsers WHERE UserInitials IN (''ADM'',''EMP'') ORDER BY UserName') ON CONFLICT DO NOTHING;
+-- T-SQL's sp_tables, which 078's SQLTables combo runs: the database's tables and views, each name
+-- as schema.sql declares it (tsDeclaredNames, written by db/setup.sh).
+CREATE FUNCTION sp_tables() RETURNS TABLE (TABLE_QUALIFIER text, TABLE_OWNER text, TABLE_NAME text, TABLE_TYPE text, REMARKS text)
+LANGUAGE plpgsql STABLE AS $$
+BEGIN
+  RETURN QUERY SELECT current_database()::text, t.table_schema::text,
+    COALESCE((SELECT d.Name::text FROM tsDeclaredNames d WHERE lower(d.Name) = t.table_name), t.table_name::text),
+    CASE WHEN t.table_type = 'VIEW' THEN 'VIEW' ELSE 'TABLE' END, NULL::text
+  FROM information_schema.tables t WHERE t.table_schema = current_schema() ORDER BY 3;
+END $$;
 INSERT INTO tsUserCombo (UserComboName, BusinessComponent, BusinessTaskFullName) VALUES
-  ('UserAndGroups', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.UserAndGroups')
+  ('UserAndGroups', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.UserAndGroups'),
+  ('UserAndGroupsActive', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.UserAndGroupsActive'),
+  ('BaseData', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.BaseData'),
+  ('BatchOwners', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.BatchOwners'),
+  ('CMSTemplateSiteGroups', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.CMSTemplateSiteGroups'),
+  ('CMSTemplates', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.CMSTemplates'),
+  ('ComponentVersions', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ComponentVersions'),
+  ('EMailCurrentUser', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.EMailCurrentUser'),
+  ('SQLTableFields', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.SQLTableFields'),
+  ('SQLTables', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.SQLTables'),
+  ('SystemFonts', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.SystemFonts'),
+  ('TaskPermissions', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.TaskPermissions'),
+  ('ebayCountries', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebayCountries'),
+  ('ebayCurrencies', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebayCurrencies'),
+  ('ebayDisputeActivities', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebayDisputeActivities'),
+  ('ebayDisputeExplanations', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebayDisputeExplanations'),
+  ('ebayDisputeReasons', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebayDisputeReasons'),
+  ('ebaySecondChanceDurations', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebaySecondChanceDurations'),
+  ('ebayShippingCarrier', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebayShippingCarrier'),
+  ('ebaySites', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebaySites')
   ON CONFLICT DO NOTHING;
 -- The mail senders that the employee may choose: his own address and that of his employee
 -- record (078 EMailCurrentUser).
@@ -1308,10 +1389,35 @@ INSERT INTO tdLeads (LeadID, AddressID, LeadNumber, FirstContactDate, LeadDesc, 
 INSERT INTO tdLeadTransfers VALUES (1, 1, '2026-03-05', 1);
 
 -- ---------------------------------------------------------------------------------------------
+-- 060 FrontendSystem.AspDialog: the custom parts merged into a dialog template (by its path, in
+-- DialogIndex order; ActionType 1 a file, 2 the XML itself)
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE tsXmlDialogs (DialogPath varchar(255), DialogIndex integer NOT NULL DEFAULT 0, ActionType integer NOT NULL DEFAULT 0,
+  ActionSource text, ReplaceDialog smallint NOT NULL DEFAULT 0, TopPosition smallint NOT NULL DEFAULT 0, PartnerID varchar(50),
+  ModuleID varchar(50), Edition varchar(255), PRIMARY KEY (DialogPath, DialogIndex));
+
+-- ---------------------------------------------------------------------------------------------
 -- 062 FrontendApp.AspHelpTools: the help topics tree that HelpTools maintains
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdHelpTopics (TopicID integer PRIMARY KEY, TopicName varchar(255), ParentTopic integer, TopicIndex integer NOT NULL DEFAULT 0,
   InActive smallint NOT NULL DEFAULT 0, CreationDate timestamp, CreationUser varchar(50));
+ALTER TABLE tdHelpTopics ADD COLUMN IF NOT EXISTS Edition varchar(255), ADD COLUMN IF NOT EXISTS NotEdition varchar(255);
+-- Each topic's texts per language with their versions, its description per language, documents,
+-- dialog windows and reading log, and the languages a help text may fall back to.
+CREATE TABLE tdHelpTexts (TextID integer PRIMARY KEY, TopicID integer, LanguageID varchar(10), TextName varchar(255),
+  ShowIndex integer NOT NULL DEFAULT 0, CurrentVersion integer NOT NULL DEFAULT 0, Edition varchar(255), NotEdition varchar(255),
+  InActive smallint NOT NULL DEFAULT 0);
+CREATE TABLE tdHelpTextVersions (VersionID integer PRIMARY KEY, TextID integer, TextContent text, CreationDate timestamp,
+  CreationUser varchar(50), ReleaseDate timestamp, ReleaseUser varchar(50), UnReleaseDate timestamp, UnReleaseUser varchar(50));
+CREATE TABLE tdHelpTopicDesc (TopicID integer, LanguageID varchar(10), TopicDesc varchar(255), DirectCallName varchar(255),
+  Keywords text, CompleteTree text, CreationDate timestamp, CreationUser varchar(50), ChangeDate timestamp, ChangeUser varchar(50),
+  PRIMARY KEY (TopicID, LanguageID));
+CREATE TABLE tdHelpTopicDocuments (TopicDocID integer PRIMARY KEY, TopicID integer, DocumentID integer, LanguageID varchar(10),
+  DocumentName varchar(255));
+CREATE TABLE tdHelpTopicLog (LogID integer PRIMARY KEY, TopicID integer, LogDate timestamp);
+CREATE TABLE tdHelpTopicWindows (WindowName varchar(255), TopicID integer, PRIMARY KEY (WindowName, TopicID));
+CREATE TABLE tdHelpAlternativeLanguages (LanguageID varchar(10), AlternativeLanguageID varchar(10), PRIMARY KEY (LanguageID, AlternativeLanguageID));
+CREATE TABLE IF NOT EXISTS tdUserLanguages (LanguageID varchar(10) PRIMARY KEY, LanguageInternalID integer NOT NULL DEFAULT 0, ExternalID varchar(50));
 
 -- ---------------------------------------------------------------------------------------------
 -- 076 FrontendApp.AspTabletTools: the tablet home lines' handler (publisher Tablet, event

@@ -3,12 +3,24 @@ Imports dorrador.Sys.Data
 Namespace Global.dorrador.Sys.Main
 
     ''' <summary>
-    ''' Built-in combo lists, named by a data combo whose SourceQuery is "$" and the list name.
-    ''' No built-in list is known to this build: every name gives an empty list (Value,
-    ''' Description).
+    ''' Built-in combo lists, named by a data combo whose SourceQuery is "$" and the list name:
+    ''' Users, UserGroups, Divisions and Periods, as Value and Description (the users and groups
+    ''' also with the edition "*" of every entry, as the SQL lists get it, and InActive for a data
+    ''' combo's InActiveField). An unknown name gives an empty list and is logged.
     ''' </summary>
     Public Class DataCombo
         Public Shared Function grsDataComboList(ByVal oClientInfo As ClientInfo, ByVal sListName As String) As Recordset
+            Select Case LCase(sListName)
+                Case "users"
+                    Return DataMethods.grsGetDBRecordset(oClientInfo, "UserInitials AS Value,UserName AS Description,'*' AS wfSysEdition,InActive", "tsUsers", "", "", "UserName", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceGlobal)
+                Case "usergroups"
+                    Return DataMethods.grsGetDBRecordset(oClientInfo, "UserGroupInitials AS Value,UserGroupDesc AS Description,'*' AS wfSysEdition,InActive", "tsUserGroups", "", "", "UserGroupDesc", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+                Case "divisions"
+                    Return DataMethods.grsGetDBRecordset(oClientInfo, "DivisionID AS Value,MenuText AS Description", "tdDivisions", "", "", "DivisionID", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+                Case "periods"
+                    Return DataMethods.grsGetDBRecordset(oClientInfo, "Period AS Value,PeriodDesc AS Description", "tdPeriods", "", "", "Period", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+            End Select
+            oClientInfo.LogSysEvent("Unknown built-in combo list: " & sListName)
             Dim rs As New Recordset
             rs.AddField(New Field(rs, 0, "Value", 255, wfEnumDataTypes.wfDataTypeString))
             rs.AddField(New Field(rs, 1, "Description", 255, wfEnumDataTypes.wfDataTypeString))

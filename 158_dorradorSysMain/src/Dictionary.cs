@@ -35,7 +35,7 @@ namespace dorrador.Sys.Main
             oParams.AddParam("LanguageID", sLanguage);
             oParams.AddParam("Category", sCategory ?? "");
             string sTranslation = DataMethods.gsGetDBValueCachePQ(oClientInfo, "Translation", "tsDictionary",
-                "Term=@Term AND LanguageID=@LanguageID AND (Category=@Category OR Category='')", oParams, "",
+                "Term=@Term AND LanguageID=@LanguageID AND (Category=@Category OR Category='') ORDER BY Category DESC", oParams, "",
                 Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem);
             if (string.IsNullOrEmpty(sTranslation)) return sTerm;
             return sTranslation;

@@ -46,9 +46,10 @@ namespace dorrador.Sys.Main
         /// </summary>
         public static string gsGetGeneralPropertyDefault(ClientInfo oClientInfo, string sName, string sDefault, int lDivision)
         {
+            // A missing row reads as DBNull.
             object vntValue = gvntGetGeneralProperty(oClientInfo, sName, null, lDivision, 0);
-            if (vntValue == null && lDivision != 0) vntValue = gvntGetGeneralProperty(oClientInfo, sName, null, 0, 0);
-            return vntValue == null ? sDefault : DataTypeFunctions.gsCStr(vntValue);
+            if ((vntValue == null || vntValue is System.DBNull) && lDivision != 0) vntValue = gvntGetGeneralProperty(oClientInfo, sName, null, 0, 0);
+            return vntValue == null || vntValue is System.DBNull ? sDefault : DataTypeFunctions.gsCStr(vntValue);
         }
 
         /// <summary>

@@ -36,16 +36,42 @@ namespace dorrador.Sys.Main
         }
 
         /// <summary>
-        /// Logs a user in from the server (a web shop or impersonation): the licence check builds
-        /// the client info (License.gbCreateClientInfo, with the user's own database, division and
-        /// booking date) and ClientLogin.gbInitLogin opens the session; null when refused.
+        /// Logs a user in from the server (a web shop or impersonation) as the login page does: the
+        /// licence check builds the client info (License.gbCreateClientInfo) and opens the database
+        /// (License.gbSetClientInfoDatabase), then gbLogin goes on behind it with the division,
+        /// booking date and language (tdUserLanguages.LanguageInternalID, 0: the user's) given;
+        /// null when refused.
         /// </summary>
         public static ClientInfo goLoginUser(string sUser, string sPwd, string sDatabase, string sAppName, int lDivisionNr, System.DateTime dtBookingDate, int lLanguage, bool bNoEvents = false)
         {
             string sClientInfo = "", sErrMsg = "", sSysUser = "";
             if (!dorrador.Sys.License.License.gbCreateClientInfo(ref sClientInfo, sUser, sPwd, sAppName, ref sErrMsg, ref sSysUser)) return null;
+            // The database's user count leaves the shop's sessions out by the user of the client info.
+            sClientInfo = ClientInfoMethods.gsSetClientInfoValue(sClientInfo, Data.PublicEnums.wfEnumClientInfo.wfClientInfoUser, sUser);
+            if (!dorrador.Sys.License.License.gbSetClientInfoDatabase(ref sClientInfo, sDatabase, sAppName, ref sErrMsg)) return null;
             ClientInfo oClientInfo = new ClientInfo { sClientInfo = sClientInfo, sAppName = sAppName };
-            return ClientLogin.gbInitLogin(oClientInfo) ? oClientInfo : null;
+            string sLanguage = lLanguage == 0 ? "" : DataMethods.gsGetDBValuePQ(oClientInfo, "LanguageID", "tdUserLanguages", "LanguageInternalID=@ID", new QueryParams("ID", lLanguage), "");
+            return gbLogin(oClientInfo, sUser, sPwd, lDivisionNr, dtBookingDate, sLanguage, ref sErrMsg) ? oClientInfo : null;
+        }
+
+        /// <summary>
+        /// The login behind the licence, on the client info that License.gbCreateClientInfo and
+        /// gbSetClientInfoDatabase built: the user and password (ClientInfoMethods.gbSetUser), the
+        /// division (where 0, the first of tdDivisions), the booking date (where none, today), its
+        /// period and the language (where given; else the user's), then the new session
+        /// (ClientLogin.gbInitLogin); false with sErrMsg when refused.
+        /// </summary>
+        public static bool gbLogin(ClientInfo oClientInfo, string sUser, string sPwd, int lDivisionNr, System.DateTime dtBookingDate, string sLanguage, ref string sErrMsg)
+        {
+            if (!ClientInfoMethods.gbSetUser(oClientInfo, sUser, sPwd, ref sErrMsg)) return false;
+            if (lDivisionNr == 0) lDivisionNr = DataMethods.glGetDBValue(oClientInfo, "MIN(DivisionID)", "tdDivisions", "", 0);
+            if (dtBookingDate == DataTypeFunctions.dtNull) dtBookingDate = System.DateTime.Today;
+            string sClientInfo = ClientInfoMethods.gsSetClientInfoValue(oClientInfo.sClientInfo, Data.PublicEnums.wfEnumClientInfo.wfClientInfoDivisionNr, lDivisionNr.ToString());
+            sClientInfo = ClientInfoMethods.gsSetClientInfoValue(sClientInfo, Data.PublicEnums.wfEnumClientInfo.wfClientInfoBookingDate, dtBookingDate.ToString("yyyyMMdd"));
+            sClientInfo = ClientInfoMethods.gsSetClientInfoValue(sClientInfo, Data.PublicEnums.wfEnumClientInfo.wfClientInfoFinancialPeriod, Period.glDate2Period(oClientInfo, dtBookingDate).ToString());
+            if (!string.IsNullOrEmpty(sLanguage)) sClientInfo = ClientInfoMethods.gsSetClientInfoValue(sClientInfo, Data.PublicEnums.wfEnumClientInfo.wfClientInfoLanguage, sLanguage);
+            oClientInfo.sClientInfo = sClientInfo;
+            return ClientLogin.gbInitLogin(oClientInfo);
         }
 
         /// <summary>

@@ -170,7 +170,9 @@ namespace SqlServer
 
         string mBuildSql(Dictionary<string, string> names)
         {
-            if (CommandType != CommandType.StoredProcedure) return TSql.Rewrite(CommandText, names);
+            // T-SQL runs a batch of a system procedure's name alone (sp_tables) as its call.
+            bool bProc = CommandType == CommandType.StoredProcedure || System.Text.RegularExpressions.Regex.IsMatch(CommandText ?? "", @"^\s*sp_\w+\s*$");
+            if (!bProc) return TSql.Rewrite(CommandText, names);
             var args = moParams.Cast<DbParameter>().Where(p => p.Direction == ParameterDirection.Input || p.Direction == ParameterDirection.InputOutput)
                 .Select(p => p.ParameterName.TrimStart('@') + " => @" + p.ParameterName.TrimStart('@'));
             return "SELECT * FROM " + TSql.Rewrite(CommandText, names) + "(" + string.Join(", ", args) + ")";

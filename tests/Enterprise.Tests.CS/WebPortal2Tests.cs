@@ -239,8 +239,9 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
         var oClientInfo = goSession();
         var oPortal = new PortalInfo(oClientInfo, 1, null);
         int lCartID = dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.glCreateShoppingCart(oPortal);
-        // The cart at the customer's price: the payment's amount is the order's sum.
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPShoppingCartPos (PosID, ShoppingCartID, ProductID, Name1, Quantity, Price, PriceS, Unit, CouponNumberID) VALUES (8402, " + lCartID + ", 9471, 'Schraube', 3, 10, 30, 'Stk', NULL)");
+        // The cart at the customer's gross price (10 and 19% tax on the session's booking date):
+        // the payment's amount is the order's gross sum.
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPShoppingCartPos (PosID, ShoppingCartID, ProductID, Name1, Quantity, Price, PriceS, Unit, CouponNumberID) VALUES (8402, " + lCartID + ", 9471, 'Schraube', 3, 11.9, 35.7, 'Stk', NULL)");
         dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, lCartID);
         using (var oServer = new PayPalServer.PayPalServer())
         {
