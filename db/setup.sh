@@ -3,7 +3,8 @@
 # PostgreSQL, creates the role and the database "enterprise" anew, loads db/schema.sql, and
 # writes the settings that RegistryFunctions reads (LocalMachine\Software\dorrador\3.0\Options)
 # into Mono's registry store, pointing at PostgreSQL on 127.0.0.1 through the SQL Server
-# stand-in ("pgsql:" in the server name). Safe to run again: it starts from a clean state.
+# stand-in ("pgsql:" in the server name), and prepares the database's document folders as an
+# installation does. Safe to run again: it starts from a clean state.
 set -euo pipefail
 cd "$(dirname "$0")"
 name=enterprise   # database, role and password
@@ -45,4 +46,8 @@ cat > "$reg/values.xml" <<EOF
 <value name="MaxPoolSize" type="int">50</value>
 </values>
 EOF
+# The database's document folders, named after its encoded name (sCurrentDatabase(True)): under
+# the web application's DocPath (web/Web.config) and under CustomUpload of its web root.
+docpath=$(sed -n 's/.*key="DocPath" value="\([^"]*\)".*/\1/p' ../web/Web.config)
+mkdir -p "${docpath:?DocPath missing in web/Web.config}/$(encode $name)" "../web/CustomUpload/$(encode $name)"
 echo "db/setup.sh: PostgreSQL $ver on 127.0.0.1, database '$name' loaded, settings in $reg"

@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
-# The program's start: build, put the built parts into web/bin, prepare the database, and run the
-# web application through web/host on 127.0.0.1.   Usage: web/start.sh [port]   (port 8080 if none)
+# The program's start: build, put the built parts into web/bin, prepare the database and its
+# document folders (db/setup.sh), and run the web application through web/host on 127.0.0.1.
+#   Usage: web/start.sh [port]   (port 8080 if none)
 set -euo pipefail
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all

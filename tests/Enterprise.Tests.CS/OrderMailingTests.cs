@@ -1,4 +1,5 @@
 using static TestSession;
+using System;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
@@ -8,12 +9,14 @@ using dorrador.BusinessTasks.PrintServices.OrderMailing;
 using dorrador.Sys.Data;
 using dorrador.Sys.Email;
 using dorrador.Sys.Main;
+using dorrador.Sys.Tools;
 using Xunit;
 
 // 114 BusinessTasks.PrintServices.OrderMailing: the receiver look-up the order mailing runs for a
 // sales order (entity 3000) finds the e-mail address of the order's address (section 114); the
 // order-mailing batch (tsServerProcesses 'OrderMailing') mails the order printed with form 6601
-// as PDF by SMTP to a listener on 127.0.0.1.
+// as PDF by SMTP to a listener on 127.0.0.1. Outside a request the PDF is written under the
+// session's document folder, which the test gives it.
 [Collection("Mail")]
 public class OrderMailingTests
 {
@@ -28,6 +31,8 @@ public class OrderMailingTests
     public void BatchMailsTheSalesOrderAsPdfToItsReceiver()
     {
         var oClientInfo = goSession();
+        oClientInfo.sDocPath = Path.Combine(Path.GetTempPath(), "om" + Guid.NewGuid().ToString("N"));
+        Directory.CreateDirectory(Path.Combine(oClientInfo.sDocPath, StringFunctions.gsEncryptString(oClientInfo.oClientProperties.get_sCurrentDatabase(false))));
         DataMethods2.glDBDelete(oClientInfo, "tdMailContents", "MailID IN (SELECT MailID FROM tdMailInfos WHERE FolderID=11401)");
         DataMethods2.glDBDelete(oClientInfo, "tdMailInfos", "FolderID=11401");
         DataMethods2.glDBDelete(oClientInfo, "tdMailFolderProperties", "MailFolderID=11401");
@@ -59,5 +64,6 @@ public class OrderMailingTests
         Assert.Contains("einkauf@druckerei.example", tData.Result);
         Assert.Contains("application/pdf", tData.Result);
         Assert.Contains("AB-11401.pdf", tData.Result);
+        Directory.Delete(oClientInfo.sDocPath, true);
     }
 }

@@ -31,7 +31,7 @@ Public Class ASPWebshopTests
         ASPShopAction.gSetRunAction(oItem)
         ASPWebShopShoppingCart.gsGetDetail(oItem)
         Dim sCart = ClientValues.gsGetClientValue(oItem.oClientInfo, oItem.wfClientValueProducts, "")
-        Assert.Contains("<ProductID>1401;</ProductID><Quantity>2</Quantity><Productname>Webshop Lampe</Productname><Price>14.88</Price>", sCart)
+        Assert.Contains("<ProductID>1401;</ProductID><Quantity>2</Quantity><Productname>Webshop Lampe</Productname><Price>14,88</Price>", sCart)
     End Sub
 
     ' One request of the visitor: the posted form fields, the shop's action from them, the cart page.

@@ -32,11 +32,11 @@ Public Class BaseAccountingTests
         Dim oParams As New QueryParams("CurrUnit", "TST")
         DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdCurrencyRates WHERE CurrUnit=@CurrUnit", oParams)
 
-        Assert.True(CurrRatesT.gbUpdateCurrencyRates(oClientInfo, "TST", "<Rates><P2024001>1.5</P2024001><P2024002>n/a</P2024002></Rates>"))
-        Assert.True(CurrRatesT.gbUpdateCurrencyRates(oClientInfo, "TST", "<Rates><P2024001>1.25</P2024001></Rates>"))
+        Assert.True(CurrRatesT.gbUpdateCurrencyRates(oClientInfo, "TST", "<Rates><P2024001>1,5</P2024001><P2024002>n/a</P2024002></Rates>"))
+        Assert.True(CurrRatesT.gbUpdateCurrencyRates(oClientInfo, "TST", "<Rates><P2024001>1,25</P2024001></Rates>"))
 
         ' Non-numeric text is stored as rate 0.
-        Assert.Equal("2024001,1.25,0;2024002,0,0", gsRows(oClientInfo, "FinancialPeriod,CurrRate,CurrRateDirection", "tdCurrencyRates", "CurrUnit=@CurrUnit", oParams, "FinancialPeriod"))
+        Assert.Equal("2024001,1,25,0;2024002,0,0", gsRows(oClientInfo, "FinancialPeriod,CurrRate,CurrRateDirection", "tdCurrencyRates", "CurrUnit=@CurrUnit", oParams, "FinancialPeriod"))
     End Sub
 
     <Fact>
@@ -50,7 +50,7 @@ Public Class BaseAccountingTests
         Assert.True(CurrRatesT.gbUpdateCurrencyRates(oClientInfo, "SWT", "<Rates><P2024003>5</P2024003></Rates>"))
 
         ' Only the year of the switch changes; a later row of that year takes its direction.
-        Assert.Equal("2023012,8,0;2024001,0.25,-1;2024002,0.5,-1;2024003,5,-1",
+        Assert.Equal("2023012,8,0;2024001,0,25,-1;2024002,0,5,-1;2024003,5,-1",
                      gsRows(oClientInfo, "FinancialPeriod,CurrRate,CurrRateDirection", "tdCurrencyRates", "CurrUnit=@CurrUnit", oParams, "FinancialPeriod"))
     End Sub
 
