@@ -749,6 +749,15 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
         #region ON_PRERENDER
         #endregion
 
+        /// <summary>
+        /// The page's answer: the import of the stored vCard file (query DocumentID, Encoding).
+        /// </summary>
+        public override string sResponseText(ClientInfo oClientInfo, string sClientID, ref wfEnumContentTypes lContentType)
+        {
+            lContentType = wfEnumContentTypes.wfContentTypeText;
+            return msProcess(oClientInfo, DataTypeFunctions.glCInt(Request.QueryString["DocumentID"]), Request.QueryString["Encoding"] ?? "");
+        }
+
         #region ON_EVENT
         #endregion
 

@@ -182,9 +182,14 @@ public class AspSystemTests : IClassFixture<AspSystemTests.WebApp>
 
             string sWeb = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web");
             Directory.CreateDirectory(Path.Combine(msRoot, "bin"));
-            Directory.CreateDirectory(Path.Combine(msRoot, "phone"));
-            foreach (string f in Directory.GetFiles(sWeb, "*.aspx").Concat(Directory.GetFiles(Path.Combine(sWeb, "phone"), "*.aspx")).Concat(new[] { Path.Combine(sWeb, "Web.config"), Path.Combine(sWeb, "Global.asax") }))
+            foreach (string f in Directory.GetFiles(sWeb, "*", SearchOption.AllDirectories).Where(f => !f.StartsWith(Path.Combine(sWeb, "bin")) && !f.StartsWith(Path.Combine(sWeb, "host"))))
+            {
+                Directory.CreateDirectory(Path.GetDirectoryName(msRoot + f.Substring(sWeb.Length)));
                 File.Copy(f, msRoot + f.Substring(sWeb.Length));
+            }
+            // A list screen (no part holds one): the list view that the handler below fills.
+            File.WriteAllText(Path.Combine(msRoot, "ListView.aspx"), File.ReadAllText(Path.Combine(sWeb, "Dialog.aspx"))
+                .Replace("</body>", "<wf:wfListView id=\"lstMain\" runat=\"server\" sDataPage=\"ListViewData.aspx\" />\n</body>"));
             foreach (string f in Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll").Where(f => !Path.GetFileName(f).StartsWith("Microsoft.TestPlatform") && !Path.GetFileName(f).StartsWith("Microsoft.VisualStudio") && !Path.GetFileName(f).StartsWith("xunit.runner.visualstudio")))
                 File.Copy(f, Path.Combine(msRoot, "bin", Path.GetFileName(f)));
             File.Copy(typeof(WebHost.Program).Assembly.Location, Path.Combine(msRoot, "bin", "host.exe"));
@@ -200,8 +205,9 @@ public class AspSystemTests : IClassFixture<AspSystemTests.WebApp>
                 catch (WebException) when (DateTime.Now < until) { }
         }
 
-        // The answer's text, also for an error status; a session cookie when one is given.
-        public string sRequest(string sPath, string sBody = null, string sCookie = null)
+        // The answer's text, also for an error status; a session cookie when one is given; a body posted
+        // as the content type given.
+        public string sRequest(string sPath, string sBody = null, string sCookie = null, string sContentType = "text/xml")
         {
             goSession();
             var req = (HttpWebRequest)WebRequest.Create(msBase + sPath);
@@ -210,7 +216,7 @@ public class AspSystemTests : IClassFixture<AspSystemTests.WebApp>
             if (sBody != null)
             {
                 req.Method = "POST";
-                req.ContentType = "text/xml";
+                req.ContentType = sContentType;
                 byte[] abBody = Encoding.UTF8.GetBytes(sBody);
                 using (var s = req.GetRequestStream()) s.Write(abBody, 0, abBody.Length);
             }

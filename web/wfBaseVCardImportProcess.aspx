@@ -1,0 +1,1 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="dorrador.BusinessTasks.Base.BaseAddressImport.wfBaseVCardImportProcess, dorrador.BusinessTasks.Base.BaseAddressImport" %>
