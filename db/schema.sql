@@ -1952,7 +1952,7 @@ CREATE TABLE IF NOT EXISTS tdSmartReports (ReportID int PRIMARY KEY, ReportDesc 
 CREATE TABLE IF NOT EXISTS tdSmartReportSectionTypes (TypeID int PRIMARY KEY, TypeDesc varchar(100), FixSortIndex int DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSmartReportSections (SectionID int PRIMARY KEY, ReportID int, SectionDesc varchar(255),
   SectionHeight numeric(10,2), PosIndex int DEFAULT 0, SectionType int, ParentSectionID int DEFAULT 0, DataSource varchar(255),
-  DataSourceParams text, GroupColumn varchar(100), ColorRotation varchar(255), ColumnCount int DEFAULT 0, RowCountType int DEFAULT 0,
+  DataSourceParams text, GroupColumn varchar(100), GroupColumnDesc varchar(255), ColorRotation varchar(255), ColumnCount int DEFAULT 0, RowCountType int DEFAULT 0,
   MaxRowCount int DEFAULT 0, PageBreak int DEFAULT 0, PageBreakCondition int DEFAULT 0, PageBreakConditionInvert int DEFAULT 0,
   ShowConditionID int DEFAULT 0, Invert int DEFAULT 0, IsMainDataSource int DEFAULT 0, GUID varchar(50), ReferenceGUID varchar(50),
   FixSortColumn varchar(100), FixSortDirection int DEFAULT 0);
@@ -1991,6 +1991,28 @@ INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldL
 INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) VALUES
   (9201, 'Text', 'Leadliste'), (9202, 'DataField', 'Leadnummer'), (9203, 'BarCodeField', 'Leadnummer'), (9203, 'BarcodeType', '8'),
   (9204, 'AggregationType', '0');
+-- 098 the SmartReports dialog: the generic save of tdSmartReports (web/ie50/system/smartreports/
+-- table.xml), then SmartReportNew (a new report's owner and page settings; a copy's sections,
+-- texts and formats; the owner of a report changed by its owner or an admin); standard reports
+-- (tdStandardSmartReports) are not edited. A report is entity 6250 (owner column Owner); its
+-- delete is checked by SmartReportDelete.
+ALTER TABLE tdSmartReports ADD COLUMN IF NOT EXISTS Owner varchar(50), ADD COLUMN IF NOT EXISTS LabelPrintEntity varchar(100),
+  ADD COLUMN IF NOT EXISTS ReportGroup varchar(100), ADD COLUMN IF NOT EXISTS ShowInMenu integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS AllowWebportal integer NOT NULL DEFAULT 0;
+ALTER TABLE tdSmartReportPageSettings ADD COLUMN IF NOT EXISTS SettingID integer;
+ALTER TABLE tdSmartReportFields ADD COLUMN IF NOT EXISTS ReportID integer;
+ALTER TABLE tdSmartReportFormats ADD COLUMN IF NOT EXISTS FormatDesc varchar(255);
+CREATE TABLE IF NOT EXISTS tdSmartReportFieldTexts (FieldID integer, TextName varchar(100), LanguageID varchar(10), TextContent text);
+CREATE TABLE IF NOT EXISTS tdSmartReportFormatStyles (FormatID integer, StyleTag varchar(100), StyleContent text);
+CREATE TABLE IF NOT EXISTS tdStandardSmartReports (ReportID integer PRIMARY KEY);
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DBOwnerField)
+  VALUES ('SmartReports', 6250, 'tdSmartReports', 'ReportID', 1, 'Owner') ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('SmartReports', 'Berichte', 'SmartReports', -1);
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('SmartReports', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'system/smartreports/table.xml', 'tdSmartReports', 'ReportID', 1, 1),
+  ('SmartReports', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.SmartReportNew', NULL, NULL, NULL, 0, 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('EntityDelete', 'SmartReports', 2, 1, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.SmartReportDelete');
 
 -- ---------------------------------------------------------------------------------------------
 -- 116 PPS orders (positions as a tree over ParentPosID, states), work plans and their positions

@@ -1,4 +1,4 @@
-using dorrador.FrontendSystem.AspReports.SmartReportTools;
+using dorrador.BusinessTasks.Base.Updates.General.SmartReportTools;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
