@@ -925,6 +925,10 @@ CREATE TABLE IF NOT EXISTS tdCountries (CountryID varchar(10) PRIMARY KEY);
 ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS Webshopdefault smallint NOT NULL DEFAULT 0;
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('Countries', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Countries');
+-- 097 SupportCases: the support case dialog's save (SupportCase: a new case with the next ID, or
+-- one loaded by its ID; the dialog's values, a field left out cleared, written to tdSupportCases).
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('SupportCases', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SupportCases');
 -- 101 SalesAlternativePosTypes: one default alternative position type.
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosAlternativeTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(100), DefaultType smallint NOT NULL DEFAULT 0);
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
