@@ -2799,6 +2799,16 @@ INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Cat
   ('CurrentMonth', 'TempID', 'Tag', 1, '*'), ('CurrentMonth', 'ViewOrder', 'Tag im Monat', 1, '*') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1701, 'Aktueller Monat', 'tsDataViewTemp.ViewOrder') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1701, 'CurrentMonth') ON CONFLICT DO NOTHING;
+-- The documents view: Document turns each document into its link (DocumentContent, computed).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'Documents', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.Document'),
+  ('DataViewData', 'Documents', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.Document');
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES ('Documents', 'Dokumente', 'tdDocuments', 'DocumentID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category, CustomField) VALUES
+  ('Documents', 'DocumentID', 'Dokument', 1, '*', 0), ('Documents', 'DocumentType', 'Typ', 1, '*', 0), ('Documents', 'DocumentDesc', 'Bezeichnung', 0, '*', 0),
+  ('Documents', 'DocumentContent', 'Inhalt', 0, '*', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1702, 'Dokumente', 'tdDocuments.DocumentID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1702, 'Documents') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 029 shopping cart: site type 29 (class 17) adds products to the visitor's cart (site 29), site

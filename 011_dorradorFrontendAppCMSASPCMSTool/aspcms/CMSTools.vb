@@ -10,6 +10,17 @@ Namespace Global.dorrador.BusinessTasks.CMS.CMSTools
             If rs.EOF Then Return ""
             Return If(rs("Height").sValue = "", "", " height=""" & rs("Height").sValue & """") & If(rs("Width").sValue = "", "", " width=""" & rs("Width").sValue & """")
         End Function
+
+        ''' <summary>
+        ''' A product's image in the size of an image group (a product list's list mode): an img tag
+        ''' whose source is the document's link and whose alt text is the product's description;
+        ''' empty for a document that is not there.
+        ''' </summary>
+        Public Shared Function sGetHTML(ByVal oClientInfo As ClientInfo, ByVal lProductID As Integer, ByVal lDocumentID As Integer, ByVal lImageGroupID As Integer) As String
+            Dim sSource As String = dorrador.Sys.Document.DocDocumentsT.gsGetDocumentLink(oClientInfo, False, lDocumentID)
+            If sSource = "" Then Return ""
+            Return "<img src=""" & System.Web.HttpUtility.HtmlAttributeEncode(sSource) & """ alt=""" & System.Web.HttpUtility.HtmlAttributeEncode(dorrador.Sys.Main.Entities.gsGetEntityDesc(oClientInfo, "Products", lProductID)) & """" & sGetHTML(oClientInfo, lImageGroupID) & " />"
+        End Function
     End Class
 
     ''' <summary>
