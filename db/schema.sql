@@ -2809,6 +2809,18 @@ INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Cat
   ('Documents', 'DocumentContent', 'Inhalt', 0, '*', -1) ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1702, 'Dokumente', 'tdDocuments.DocumentID') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1702, 'Documents') ON CONFLICT DO NOTHING;
+-- The product list view: ProductListTemp puts the products of a product list (tdProductLists, the
+-- view's user member ProductList) into the client's temp rows.
+CREATE TABLE IF NOT EXISTS tdProductLists (ProductListID integer PRIMARY KEY, ProductListDesc varchar(255), AddressID integer NOT NULL DEFAULT 0,
+  PortalSubID integer NOT NULL DEFAULT 0, PortalSubType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductListPositions (PosID integer PRIMARY KEY, ProductListID integer, PosIndex integer NOT NULL DEFAULT 0,
+  ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'ProductListTemp', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ProductListTemp');
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES ('ProductListTemp', 'Produktliste', 'tsDataViewTemp', 'TempID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES ('ProductListTemp', 'TempID', 'Artikel', 1, '*') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1703, 'Produktliste', 'tsDataViewTemp.TempID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1703, 'ProductListTemp') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 029 shopping cart: site type 29 (class 17) adds products to the visitor's cart (site 29), site
