@@ -2821,6 +2821,19 @@ INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyN
 INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES ('ProductListTemp', 'TempID', 'Artikel', 1, '*') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1703, 'Produktliste', 'tsDataViewTemp.TempID') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1703, 'ProductListTemp') ON CONFLICT DO NOTHING;
+-- The mail view: EMailDataview fills the computed mail columns (body, addresses, priority, attachments)
+-- of each mail (tdMailInfos) from the loaded mail.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'EMail', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.EMailDataview'),
+  ('DataViewData', 'EMail', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.EMailDataview');
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES ('EMail', 'E-Mails', 'tdMailInfos', 'MailID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category, CustomField)
+  SELECT 'EMail', f, f, 0, '*', CASE WHEN f IN ('MailID', 'Subject') THEN 0 ELSE -1 END FROM (VALUES ('MailID'), ('Subject'), ('MailBody'), ('EMailFrom'),
+  ('EMailTo'), ('EMailCC'), ('EMailBCC'), ('EMailFromAlias'), ('EMailToAlias'), ('EMailCCAlias'), ('EMailBCCAlias'), ('EMailFromAliasMail'),
+  ('EMailToAliasMail'), ('EMailCCAliasMail'), ('EMailBCCAliasMail'), ('Priority'), ('PriorityShort'), ('Documents'), ('DocumentsLink'),
+  ('HasDocumentsFlag'), ('ReceivedDateDayMonth'), ('ReceivedDateTimeShort'), ('MailRead')) v(f) ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1704, 'E-Mails', 'tdMailInfos.MailID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1704, 'EMail') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 029 shopping cart: site type 29 (class 17) adds products to the visitor's cart (site 29), site

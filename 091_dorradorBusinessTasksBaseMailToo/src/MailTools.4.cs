@@ -134,7 +134,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 
 		}
 
-		public static string gsConvertMailText(string sContent, bool bToHtml)
+		public static string gsConvertMailText(string sContent, bool bToHtml = true)
 		{
 			if (bToHtml == false)
 			{

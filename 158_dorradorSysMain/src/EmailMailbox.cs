@@ -215,11 +215,49 @@ namespace dorrador.Sys.Email
         public string sFromAlias => oFrom.sEMailAlias;
         public string sTo => msList(colTo, false);
         public string sCC => msList(colCC, false);
+        public string sBCC => msList(colBCC, false);
+        public string sToAlias => msAliasList(colTo);
+        public string sCCAlias => msAliasList(colCC);
+        public string sBCCAlias => msAliasList(colBCC);
         public string sToAliasWithEMail => msList(colTo, true);
+        public string sCCAliasWithEMail => msList(colCC, true);
+        public string sBCCAliasWithEMail => msList(colBCC, true);
+
+        /// <summary>The file names of the attachments, "; " between them.</summary>
+        public string sDocuments
+        {
+            get
+            {
+                StringBuilder sb = new StringBuilder();
+                foreach (EMailContent o in colAttachments) sb.Append(sb.Length == 0 ? "" : "; ").Append(o.sContentDispositionFileName);
+                return sb.ToString();
+            }
+        }
+
+        /// <summary>
+        /// The attachments stored as documents, each as its link (Sys.Document's DocDocumentsT,
+        /// which builds on this part, named at run time), "; " between them.
+        /// </summary>
+        public string get_sDocumentsLinks(ClientInfo oClientInfo)
+        {
+            System.Reflection.MethodInfo oLink = Type.GetType("dorrador.Sys.Document.DocDocumentsT, dorrador.Sys.Document", true).GetMethod("gsGetDocumentLink",
+                new[] { typeof(ClientInfo), typeof(bool), typeof(int), typeof(bool), typeof(string), typeof(string).MakeByRefType() });
+            StringBuilder sb = new StringBuilder();
+            foreach (EMailContent o in colAttachments)
+                if (o.lDocID != 0) sb.Append(sb.Length == 0 ? "" : "; ").Append((string)oLink.Invoke(null, new object[] { oClientInfo, false, o.lDocID, true, o.sContentDispositionFileName, "_blank" }));
+            return sb.ToString();
+        }
         public string sPriority => lPriority.ToString();
         public string sFolderTypeName { get; private set; } = "";
         /// <summary>The mail came encrypted (S/MIME): its content type says so.</summary>
         public bool bIsEncrypted => sContentType.Contains("pkcs7-mime") || sContentType.StartsWith("multipart/encrypted");
+
+        private static string msAliasList(Collection col)
+        {
+            StringBuilder sb = new StringBuilder();
+            foreach (EMailAddress o in col) sb.Append(sb.Length == 0 ? "" : ";").Append(o.sEMailAlias);
+            return sb.ToString();
+        }
 
         private static string msList(Collection col, bool bWithAlias)
         {
