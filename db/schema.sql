@@ -2766,7 +2766,7 @@ INSERT INTO tdCMSSiteTypeCreateProspectFields (SiteTypeID, FieldName, Mandetory,
 -- data views (DataViewData events of 049 by view name: before fills temp rows and adds fields,
 -- after fills the computed values; EntityHistoryRecords and UserAttributes are named per view by
 -- the customer's own views, so they have no row here). The temp rows they write, and the day view
--- "CurrentMonth" over them (ViewOrder the day of the month).
+-- "CurrentMonth" over them (ViewOrder the day of the month); each temp view reads its own rows.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tsDataViewTemp (ClientID varchar(50), TempID integer, TempSubID integer NOT NULL DEFAULT 0,
   DataViewName varchar(100), ViewOrder integer NOT NULL DEFAULT 0);
@@ -2793,8 +2793,8 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('DataViewData', 'Tasks', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.TaskFields'),
   ('DataViewData', 'Tasks', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.TaskFields')
 ON CONFLICT DO NOTHING;
-INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES
-  ('CurrentMonth', 'Aktueller Monat', 'tsDataViewTemp', 'TempID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName, DefaultClause) VALUES
+  ('CurrentMonth', 'Aktueller Monat', 'tsDataViewTemp', 'TempID', 'tsDataViewTemp.DataViewName=''CurrentMonth''') ON CONFLICT DO NOTHING;
 INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES
   ('CurrentMonth', 'TempID', 'Tag', 1, '*'), ('CurrentMonth', 'ViewOrder', 'Tag im Monat', 1, '*') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1701, 'Aktueller Monat', 'tsDataViewTemp.ViewOrder') ON CONFLICT DO NOTHING;
@@ -2817,7 +2817,8 @@ CREATE TABLE IF NOT EXISTS tdProductListPositions (PosID integer PRIMARY KEY, Pr
   ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0);
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('DataViewData', 'ProductListTemp', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ProductListTemp');
-INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES ('ProductListTemp', 'Produktliste', 'tsDataViewTemp', 'TempID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName, DefaultClause) VALUES
+  ('ProductListTemp', 'Produktliste', 'tsDataViewTemp', 'TempID', 'tsDataViewTemp.DataViewName=''ProductListTemp''') ON CONFLICT DO NOTHING;
 INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES ('ProductListTemp', 'TempID', 'Artikel', 1, '*') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1703, 'Produktliste', 'tsDataViewTemp.TempID') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1703, 'ProductListTemp') ON CONFLICT DO NOTHING;
@@ -2834,6 +2835,17 @@ INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Cat
   ('HasDocumentsFlag'), ('ReceivedDateDayMonth'), ('ReceivedDateTimeShort'), ('MailRead')) v(f) ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1704, 'E-Mails', 'tdMailInfos.MailID') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1704, 'EMail') ON CONFLICT DO NOTHING;
+-- The search history view: EntityHistoryFields describes each search a user ran on an entity
+-- (tsEntitySearchHistory: the search's values as XML).
+CREATE TABLE IF NOT EXISTS tsEntitySearchHistory (SearchID integer PRIMARY KEY, EntityName varchar(100), UserName varchar(50), SearchDate timestamp,
+  SearchParams text);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'EntitySearchHistory', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.EntityHistoryFields');
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES ('EntitySearchHistory', 'Suchen', 'tsEntitySearchHistory', 'SearchID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category, CustomField) VALUES
+  ('EntitySearchHistory', 'EntityName', 'Bereich', 0, '*', 0), ('EntitySearchHistory', 'SearchDesc', 'Suche', 0, '*', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1705, 'Suchen', 'tsEntitySearchHistory.SearchID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1705, 'EntitySearchHistory') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 029 shopping cart: site type 29 (class 17) adds products to the visitor's cart (site 29), site
