@@ -7,8 +7,8 @@ using Xunit;
 
 // The pages of web/ that start the jobs whose screens are missing, over HTTP with the seeded
 // session (web/ run by web/host, as AspSystemTests does): a dialog save through its
-// tsBaseEditUpdates rows, a report by its tsReportingPage name, a server process by its
-// tsServerProcesses name, 087's vCard import of a stored file.
+// tsBaseEditUpdates rows, a report by its tsReportingPage name, a SmartReport by its ID (HTML,
+// PDF, Excel), a server process by its tsServerProcesses name, 087's vCard import of a stored file.
 public class WebStartPagesTests : IClassFixture<AspSystemTests.WebApp>
 {
     const string Form = "application/x-www-form-urlencoded";
@@ -58,6 +58,20 @@ public class WebStartPagesTests : IClassFixture<AspSystemTests.WebApp>
         Assert.DoesNotContain("K-12211", sPage);
 
         Assert.Contains("ERROR;Der Bericht existiert nicht", moApp.sRequest("ReportingPage.aspx?ClientID=" + ClientID + "&Report=Report25None"));
+    }
+
+    [Fact]
+    public void SmartReportIsPrintedAsHtmlPdfAndExcel()
+    {
+        string sPage = "system/reports/Main/ReportPrint.aspx?ClientID=" + ClientID + "&SmartReportID=9001";
+        string sHtml = moApp.sRequest(sPage);
+        Assert.Contains(">Leadliste</div>", sHtml);
+        Assert.Contains("L-0002", sHtml);
+        Assert.StartsWith("%PDF", moApp.sRequest(sPage + "&Output=PDF"));
+        string sExcel = moApp.sRequest(sPage + "&Output=Excel");
+        Assert.StartsWith("<table border=1><tr>", sExcel);
+        Assert.Contains("L-0001", sExcel);
+        Assert.DoesNotContain("<html>", sExcel);
     }
 
     [Fact]
