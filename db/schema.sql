@@ -3762,6 +3762,21 @@ ALTER TABLE tdLeads ADD COLUMN IF NOT EXISTS LeadTransferProtocoll text, ADD COL
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('BusinessLink2', 'TransferSalesContact', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferSalesContact')
   ON CONFLICT DO NOTHING;
+-- 075 BusinessLinkMethods, the business link's entry: a partner system calls a method for an access
+-- area (the user it logs in as, through the licence check, is a registry setting) as a caller
+-- (customer, supplier, employee, partner by number) with its password (tdBusinessLinkPasswords);
+-- the method must be granted (tdBusinessLinkAccess, '*' rows of the caller or of all callers) and
+-- is processed at once unless tsBusinessLinkMethods says otherwise; each call is journalled
+-- (tdBusinessLinkRequestJournal) and reaches the BusinessLink/BusinessLink2 handlers by method name.
+CREATE TABLE IF NOT EXISTS tdBusinessLinkPasswords (RecordID integer, EntityID integer, InPassword varchar(255), Accept smallint NOT NULL DEFAULT 0,
+  OwnPermissions smallint NOT NULL DEFAULT 0, Impersonate smallint NOT NULL DEFAULT 0, PRIMARY KEY (RecordID, EntityID));
+CREATE TABLE IF NOT EXISTS tdBusinessLinkAccess (RecordID integer, EntityID integer, MethodName varchar(100), PermissionName varchar(100),
+  Accept smallint NOT NULL DEFAULT 0, Process smallint NOT NULL DEFAULT 0, TaskUser varchar(50), PRIMARY KEY (RecordID, EntityID, MethodName, PermissionName));
+CREATE TABLE IF NOT EXISTS tdBusinessLinkRequestJournal (RequestID integer PRIMARY KEY, RequestDate timestamp, RequestMethod varchar(100),
+  RecordNumber varchar(50), EntityID integer NOT NULL DEFAULT 0, RecordID integer NOT NULL DEFAULT 0, RequestData text, Result integer NOT NULL DEFAULT 0, Message text);
+CREATE TABLE IF NOT EXISTS tsBusinessLinkMethods (MethodName varchar(100) PRIMARY KEY, MethodDesc varchar(255), DirectProcess smallint NOT NULL DEFAULT 0);
+INSERT INTO tsBusinessLinkMethods (MethodName, MethodDesc) VALUES ('TransferSalesContact', 'Kontakt eines Partners') ON CONFLICT DO NOTHING;
+INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (0, 0, 'TransferSalesContact', '*', -1, -1) ON CONFLICT DO NOTHING;
 
 -- 118 BusinessTasks.PrintServices: what the print-form export/import reads and writes of a form
 -- and of a section's cells.

@@ -5,6 +5,7 @@ using dorrador.Sys.Data;
 using static dorrador.Sys.Data.PublicEnums;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
+using Extensions = dorrador.Sys.Data.Extensions;
 
 #region FTU
 

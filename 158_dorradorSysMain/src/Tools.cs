@@ -49,6 +49,21 @@ namespace dorrador.Sys.Main
         }
 
         /// <summary>
+        /// The session of a business-link access area: the user it works as is a setting of the
+        /// application (registry Options[/AppName]/BusinessLink/&lt;area&gt;: User and Pwd, encrypted
+        /// like SysUser and SysPwd), logged in like any user through the licence check; null when
+        /// the area is not set up or the login is refused.
+        /// </summary>
+        public static ClientInfo goBusinessLinkAccess(string sAccessArea, string sAppName)
+        {
+            string sKey = "Options" + (string.IsNullOrEmpty(sAppName) ? "" : "/" + sAppName) + "/BusinessLink/" + sAccessArea;
+            string sUser = "", sPwd = "";
+            if (string.IsNullOrEmpty(sAccessArea) || !RegistryFunctions.gbGetRegistryValueString(sKey, "User", ref sUser, true) || sUser == "") return null;
+            RegistryFunctions.gbGetRegistryValueString(sKey, "Pwd", ref sPwd, true);
+            return goLoginUser(StringFunctions.gsDecryptString(sUser), StringFunctions.gsDecryptString(sPwd), "", sAppName, 0, System.DateTime.Today, 0, true);
+        }
+
+        /// <summary>
         /// Creates sTypeName of assembly sAssemblyName and calls its method sMethod with the client
         /// info and sParam; false with sError set when that fails or the method returns false.
         /// </summary>
