@@ -3768,8 +3768,10 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
 -- the method must be granted (tdBusinessLinkAccess, '*' rows of the caller or of all callers) and
 -- is processed at once unless tsBusinessLinkMethods says otherwise; each call is journalled
 -- (tdBusinessLinkRequestJournal) and reaches the BusinessLink/BusinessLink2 handlers by method name.
+-- The other way, a call into a supplier's system goes to the link of its password row (OutURL ...).
 CREATE TABLE IF NOT EXISTS tdBusinessLinkPasswords (RecordID integer, EntityID integer, InPassword varchar(255), Accept smallint NOT NULL DEFAULT 0,
-  OwnPermissions smallint NOT NULL DEFAULT 0, Impersonate smallint NOT NULL DEFAULT 0, PRIMARY KEY (RecordID, EntityID));
+  OwnPermissions smallint NOT NULL DEFAULT 0, Impersonate smallint NOT NULL DEFAULT 0, OutURL varchar(255), OutAccessArea varchar(100),
+  OutCallerNumber varchar(50), OutPassword varchar(255), PRIMARY KEY (RecordID, EntityID));
 CREATE TABLE IF NOT EXISTS tdBusinessLinkAccess (RecordID integer, EntityID integer, MethodName varchar(100), PermissionName varchar(100),
   Accept smallint NOT NULL DEFAULT 0, Process smallint NOT NULL DEFAULT 0, TaskUser varchar(50), PRIMARY KEY (RecordID, EntityID, MethodName, PermissionName));
 CREATE TABLE IF NOT EXISTS tdBusinessLinkRequestJournal (RequestID integer PRIMARY KEY, RequestDate timestamp, RequestMethod varchar(100),
@@ -3777,6 +3779,23 @@ CREATE TABLE IF NOT EXISTS tdBusinessLinkRequestJournal (RequestID integer PRIMA
 CREATE TABLE IF NOT EXISTS tsBusinessLinkMethods (MethodName varchar(100) PRIMARY KEY, MethodDesc varchar(255), DirectProcess smallint NOT NULL DEFAULT 0);
 INSERT INTO tsBusinessLinkMethods (MethodName, MethodDesc) VALUES ('TransferSalesContact', 'Kontakt eines Partners') ON CONFLICT DO NOTHING;
 INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (0, 0, 'TransferSalesContact', '*', -1, -1) ON CONFLICT DO NOTHING;
+-- 010 TransferProducts (BusinessLink2/TransferProducts): a supplier names products of its system,
+-- which are fetched from it (GetTransferProducts) and imported with their units, group,
+-- descriptions and the supplier's prices and discounts (table definition web/ie50/Transfer/products).
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ProductERPID varchar(50), ADD COLUMN IF NOT EXISTS CreationDate timestamp,
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdProductGroups ADD COLUMN IF NOT EXISTS ProductGroupDesc varchar(255);
+ALTER TABLE tdProductSuppliers ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS ProductPurchaseNumber varchar(100),
+  ADD COLUMN IF NOT EXISTS ProductPurchaseName1 varchar(255), ADD COLUMN IF NOT EXISTS ProductPurchaseName2 varchar(255),
+  ADD COLUMN IF NOT EXISTS PriceDate timestamp, ADD COLUMN IF NOT EXISTS PurchaseUnit varchar(50);
+CREATE TABLE IF NOT EXISTS tdProductSupplierPrices (PriceID integer PRIMARY KEY, SupplierID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductSupplierDiscounts (DiscountID integer PRIMARY KEY, SupplierID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('BusinessLink2', 'TransferProducts', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferProducts');
+INSERT INTO tsBusinessLinkMethods (MethodName, MethodDesc) VALUES ('TransferProducts', 'Artikel eines Lieferanten') ON CONFLICT DO NOTHING;
+INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (0, 0, 'TransferProducts', '*', -1, -1) ON CONFLICT DO NOTHING;
 
 -- 118 BusinessTasks.PrintServices: what the print-form export/import reads and writes of a form
 -- and of a section's cells.
