@@ -3641,6 +3641,21 @@ INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementInd
 INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (820, 'PPPClientID', 'client'),
   (820, 'PPPSecret', 'secret'), (820, 'Sandbox', '-1'), (820, 'ConfirmationPageID', '82'),
   (820, 'TransactionDescription', 'Webshop') ON CONFLICT DO NOTHING;
+-- PayPal Express (element type 824, element 3101 on page 3101): the PayPal button of the visitor's
+-- cart (its gross sum, the cart as reference); on approval the order is created, checked against
+-- PayPal's order (Orders API v2), captured, and the order mail gets the PDFs of the coupons sold in
+-- the cart (their print layout's document).
+CREATE TABLE IF NOT EXISTS tdCouponPrintLayouts (LayoutID integer PRIMARY KEY, CouponID integer, IsDefault smallint NOT NULL DEFAULT 0,
+  PreviewDocumentID integer NOT NULL DEFAULT 0, DocumentID integer NOT NULL DEFAULT 0);
+ALTER TABLE tdWPShoppingCartPos ADD COLUMN IF NOT EXISTS SaleCouponID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SaleCouponLayoutID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SaleCouponValue numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SaleCouponText varchar(1000);
+INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
+  (824, 'PayPalExpress', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus', 'dorrador.FrontendApp.WebPortal.Elements.PPExpress.PayPalExpress') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (3101, 1, 'PayPal Express') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
+  (3101, 1, 3101, 0, 1, 'PayPalExpress', 824) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (3101, 'ClientID', 'client'), (3101, 'Secret', 'secret'),
+  (3101, 'Sandbox', '-1'), (3101, 'SuccessPageID', '82'), (3101, 'ErrorPageID', '82'), (3101, 'Await', '-1') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 014 FrontendApp.Webshop.ASPWebshop: what the shop's product list and cart read of a product

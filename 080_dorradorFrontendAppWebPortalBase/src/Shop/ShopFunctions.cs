@@ -21,6 +21,20 @@ namespace dorrador.FrontendApp.WebPortal.Shop
             return frs == null || frs.EOF ? 0 : frs[0].lValue;
         }
 
+        /// <summary>
+        /// The coupons sold in the cart (positions with a SaleCouponID): the PDF of each one's print
+        /// layout (tdCouponPrintLayouts.DocumentID) is added to sDocumentIDs ("," between), as the
+        /// order mail's attachments.
+        /// </summary>
+        public static void gAddSaleCouponDocuments(PortalInfo oPortalInfo, int lShoppingCartID, ref string sDocumentIDs)
+        {
+            FastRecordset frs = DataMethods.gfrsGetFastRecordsetPQ(oPortalInfo.oClientInfo, "L.DocumentID",
+                "tdWPShoppingCartPos P INNER JOIN tdCouponPrintLayouts L ON L.LayoutID=P.SaleCouponLayoutID",
+                "P.ShoppingCartID=@ShoppingCartID AND P.SaleCouponID<>0 AND L.DocumentID<>0", new QueryParams("ShoppingCartID", lShoppingCartID), "", "P.PosID");
+            for (; frs != null && !frs.EOF; frs.MoveNext())
+                sDocumentIDs += (string.IsNullOrEmpty(sDocumentIDs) ? "" : ",") + frs[0].lValue;
+        }
+
         /// <summary>The catalogs assigned to the current shop (tdWPShopCatalogs); empty when the shop has none assigned.</summary>
         public static string gsGetCatalogAssignClause(PortalInfo oPortalInfo)
         {

@@ -3,6 +3,14 @@ using dorrador.Sys.Data;
 
 namespace dorrador.FrontendApp.WebPortal.Shop
 {
+    /// <summary>The types of a visitor's cart (tdWPShoppingCarts.CartType); an ordered cart is 4.</summary>
+    public enum ECartType
+    {
+        Cart = 1,
+        WishList = 2,
+        Order = 4
+    }
+
     /// <summary>
     /// The visitor's carts (tdWPShoppingCarts with positions in tdWPShoppingCartPos): the
     /// current cart of a type (1 cart, 2 wish list) is the portal parameter
