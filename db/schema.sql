@@ -3645,6 +3645,9 @@ INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUE
 -- cart (its gross sum, the cart as reference); on approval the order is created, checked against
 -- PayPal's order (Orders API v2), captured, and the order mail gets the PDFs of the coupons sold in
 -- the cart (their print layout's document).
+-- A refused payment deletes the order again, which the delete journal keeps.
+CREATE TABLE IF NOT EXISTS tdOrderDeleteJournal (DeleteID integer PRIMARY KEY, NumberRange varchar(50), OrderNumber varchar(50), UserName varchar(50),
+  DeleteDate timestamp, OrderTypeDesc varchar(100), CustomerNumber varchar(50), Matchcode varchar(100), OrderSumGross numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCouponPrintLayouts (LayoutID integer PRIMARY KEY, CouponID integer, IsDefault smallint NOT NULL DEFAULT 0,
   PreviewDocumentID integer NOT NULL DEFAULT 0, DocumentID integer NOT NULL DEFAULT 0);
 ALTER TABLE tdWPShoppingCartPos ADD COLUMN IF NOT EXISTS SaleCouponID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SaleCouponLayoutID integer NOT NULL DEFAULT 0,

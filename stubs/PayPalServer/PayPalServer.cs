@@ -1,6 +1,7 @@
 // Stands for PayPal's REST API v1 (the endpoints 082's PayPal PLUS elements call through the SDK):
 // an HttpListener on 127.0.0.1 that hands out a token for one client and keeps payments in memory
-// (create, look up, patch, execute into a completed sale).
+// (create, look up, patch, execute into a completed sale); and the Orders API v2 that PayPal
+// Express calls (look up, patch, capture the orders it holds).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -15,7 +16,7 @@ namespace PayPalServer
     public sealed class PayPalServer : IDisposable
     {
         readonly HttpListener moListener = new HttpListener();
-        public readonly Dictionary<string, JObject> Payments = new Dictionary<string, JObject>();
+        public readonly Dictionary<string, JObject> Payments = new Dictionary<string, JObject>(), Orders = new Dictionary<string, JObject>();
         public string ClientID = "client", Secret = "secret", Token = "stand-in-token";
         public string BaseUrl { get; }
 
@@ -43,6 +44,7 @@ namespace PayPalServer
             var aBytes = Encoding.UTF8.GetBytes(sAnswer);
             ctx.Response.StatusCode = lStatus;
             ctx.Response.ContentType = "application/json";
+            ctx.Response.ContentLength64 = aBytes.Length;
             ctx.Response.OutputStream.Write(aBytes, 0, aBytes.Length);
             ctx.Response.Close();
         }
@@ -60,6 +62,8 @@ namespace PayPalServer
                     ? new JObject(new JProperty("token_type", "Bearer"), new JProperty("access_token", Token)).ToString()
                     : Error(ref lStatus, 401, "invalid_client");
             if (sAuth != "Bearer " + Token) return Error(ref lStatus, 401, "AUTHENTICATION_FAILURE");
+            Match m2 = Regex.Match(sPath, "^/v2/checkout/orders/([^/]+)(/capture)?$");
+            if (m2.Success) return OrderAnswer(sMethod, Uri.UnescapeDataString(m2.Groups[1].Value), m2.Groups[2].Success, sBody, ref lStatus);
             Match m = Regex.Match(sPath, "^/v1/payments/payment(?:/([^/]+))?(/execute)?$");
             if (!m.Success) return Error(ref lStatus, 404, "NOT_FOUND");
             if (sMethod == "POST" && !m.Groups[1].Success)
@@ -95,6 +99,36 @@ namespace PayPalServer
                     new JObject(new JProperty("id", "SALE-" + oStored["id"]), new JProperty("state", "completed")))));
             }
             return oStored.ToString();
+        }
+
+        // Orders API v2: an order (as the buyer approved it in PayPal's own page) is looked up,
+        // patched (a purchase unit chosen by its reference_id) and captured: its units then hold a
+        // completed capture of their amount.
+        string OrderAnswer(string sMethod, string sID, bool bCapture, string sBody, ref int lStatus)
+        {
+            JObject oOrder;
+            if (!Orders.TryGetValue(sID, out oOrder)) return Error(ref lStatus, 404, "RESOURCE_NOT_FOUND");
+            if (sMethod == "PATCH")
+            {
+                foreach (JObject oPatch in JArray.Parse(sBody))
+                {
+                    Match m = Regex.Match((string)oPatch["path"], "^/purchase_units/@reference_id=='([^']*)'/(\\w+)$");
+                    if (!m.Success) return Error(ref lStatus, 422, "INVALID_PATCH_PATH");
+                    foreach (JObject oUnit in oOrder["purchase_units"])
+                        if ((string)oUnit["reference_id"] == m.Groups[1].Value) oUnit[m.Groups[2].Value] = oPatch["value"];
+                }
+                return oOrder.ToString();
+            }
+            if (sMethod == "POST" && bCapture)
+            {
+                if ((string)oOrder["status"] != "APPROVED") return Error(ref lStatus, 422, "ORDER_NOT_APPROVED");
+                oOrder["status"] = "COMPLETED";
+                foreach (JObject oUnit in oOrder["purchase_units"])
+                    oUnit["payments"] = new JObject(new JProperty("captures", new JArray(new JObject(new JProperty("id", "CAP-" + sID),
+                        new JProperty("status", "COMPLETED"), new JProperty("amount", oUnit["amount"].DeepClone())))));
+                lStatus = 201;
+            }
+            return oOrder.ToString();
         }
 
         public void Dispose()

@@ -4,11 +4,14 @@ using dorrador.FrontendApp.WebPortal.Base;
 using dorrador.FrontendApp.WebPortal.Shop;
 using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
+using Newtonsoft.Json.Linq;
 using Xunit;
 
 // 082 PayPal Express: the element of portal page 3101 (element 3101, db/schema.sql) draws the PayPal
 // button for the visitor's cart: its gross sum and the cart as the order's reference; without a
-// cart it draws nothing.
+// cart it draws nothing. On the buyer's approval it turns the cart into a sales order, checks
+// PayPal's order (stubs/PayPalServer, which the user preference BasePayPal_URL points at) against
+// it, gives it the order number and captures it; an order of another cart is not captured.
 public class PayPalExpressTests
 {
     [Fact]
@@ -42,5 +45,60 @@ public class PayPalExpressTests
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCartPos WHERE ShoppingCartID=" + lCartID);
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCarts WHERE ShoppingCartID=" + lCartID);
         }
+    }
+
+    [Fact]
+    public void ApprovedOrderOfTheCartIsCapturedIntoASalesOrder()
+    {
+        ClientInfo oClientInfo = goSession();
+        // As under ASP.NET, more than two connections to one host (the element leaves PayPal's
+        // answer to its look-up open while it patches and captures).
+        System.Net.ServicePointManager.DefaultConnectionLimit = 12;
+        var oCulture = System.Threading.Thread.CurrentThread.CurrentCulture;
+        System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+        var oCartInfo = new PortalInfo(oClientInfo, 1, new HttpRequest("", "http://127.0.0.1/Portal.aspx", "PageID=3101"));
+        int lCartID = ShoppingCartFunctions.glCreateShoppingCart(oCartInfo);
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPShoppingCartPos (PosID, ShoppingCartID, ProductID, Name1, Quantity, Price, PriceS, Unit) VALUES " +
+            "(3100002, " + lCartID + ", 9471, 'Schraube', 3, 9.99, 29.97, 'Stk')");
+        using (var oServer = new PayPalServer.PayPalServer())
+        {
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsUserPreferences WHERE Preference='BasePayPal_URL'");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsUserPreferences (Preference, UserName, PrefValue) VALUES ('BasePayPal_URL', '*', '" + oServer.BaseUrl + "')");
+            foreach (string s in new[] { "ORD-31A;" + lCartID, "ORD-31B;" + (lCartID + 1) })
+                oServer.Orders[s.Split(';')[0]] = JObject.Parse("{\"id\":\"" + s.Split(';')[0] + "\",\"status\":\"APPROVED\",\"purchase_units\":[{\"reference_id\":\"" + s.Split(';')[1] +
+                    "\",\"amount\":{\"currency_code\":\"EUR\",\"value\":\"30.00\"}}]}");
+            try
+            {
+                // An approved order of another cart: nothing is captured, the cart stays a cart.
+                Assert.True(mbExecute(oClientInfo, lCartID, "ORD-31B"));
+                Assert.Equal("APPROVED", (string)oServer.Orders["ORD-31B"]["status"]);
+                Assert.Equal(1, DataMethods.glGetDBValue(oClientInfo, "CartType", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID));
+
+                Assert.True(mbExecute(oClientInfo, lCartID, "ORD-31A"));
+                JObject oOrder = oServer.Orders["ORD-31A"];
+                Assert.Equal("COMPLETED", (string)oOrder["status"]);
+                int lSalesOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrders", "PaymentRefInfo='CAP-ORD-31A'");
+                Assert.NotEqual(0, lSalesOrderID);
+                Assert.Equal(DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + lSalesOrderID), (string)oOrder["purchase_units"][0]["invoice_id"]);
+                Assert.Equal(4, DataMethods.glGetDBValue(oClientInfo, "CartType", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID));
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = oCulture;
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsUserPreferences WHERE Preference='BasePayPal_URL'");
+                ShoppingCartFunctions.gbSetCurrentShoppingCart(oCartInfo, 0);
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCartPos WHERE ShoppingCartID=" + lCartID);
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCarts WHERE ShoppingCartID=" + lCartID);
+            }
+        }
+    }
+
+    // The buyer comes back from PayPal to the element's page with the cart and PayPal's order.
+    static bool mbExecute(ClientInfo oClientInfo, int lCartID, string sOrderID)
+    {
+        var oPortalInfo = new PortalInfo(oClientInfo, 1, new HttpRequest("", "http://127.0.0.1/Portal.aspx", "PageID=3101&PPE-ShoppintCartID=" + lCartID + "&OrderID=" + sOrderID));
+        ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortalInfo, lCartID);
+        var oPage = new WPPage();
+        return oPage.bInit(oPortalInfo, 3101) && oPage.bExecuteCommand(3101);
     }
 }

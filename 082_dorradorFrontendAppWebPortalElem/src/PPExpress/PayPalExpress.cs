@@ -111,6 +111,9 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPExpress
 
                 string sBaseURL = "https://api.sandbox.paypal.com";
                 if (!bSandboxMode) sBaseURL = "https://api.paypal.com";
+                // A configured URL (user preference BasePayPal_URL) stands for PayPal's host, as for the PLUS elements.
+                string sConfiguredURL = User.gsGetUserPreference(this.oPortalInfo.oClientInfo, "BasePayPal_URL", false, false, "");
+                if (!string.IsNullOrEmpty(sConfiguredURL)) sBaseURL = sConfiguredURL.TrimEnd('/');
                 // The PayPal order ID comes from the query string and may be null. It is escaped
                 // so it forms a single path segment.
                 string sOrderURL = sBaseURL + "/v2/checkout/orders/" + Uri.EscapeDataString(this.sPayPalOrderID ?? string.Empty);
@@ -224,6 +227,9 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPExpress
                 request.Accept = "application/json";
                 request.Headers.Add("Authorization", accessToken);
                 request.ContentType = "application/json";
+                // The capture has no body; its length is sent (Mono's client leaves it out, and a
+                // server may refuse a POST without it).
+                request.ContentLength = 0;
                 try
                 {
                     response = request.GetResponse();
