@@ -977,6 +977,10 @@ CREATE TABLE IF NOT EXISTS tdCountries (CountryID varchar(10) PRIMARY KEY);
 ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS Webshopdefault smallint NOT NULL DEFAULT 0;
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('Countries', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Countries');
+-- 097 SupportCases: the support case dialog's save (SupportCase: a new case with the next ID, or
+-- one loaded by its ID; the dialog's values, a field left out cleared, written to tdSupportCases).
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('SupportCases', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SupportCases');
 -- 101 SalesAlternativePosTypes: one default alternative position type.
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosAlternativeTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(100), DefaultType smallint NOT NULL DEFAULT 0);
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
@@ -2058,7 +2062,7 @@ CREATE TABLE IF NOT EXISTS tdSmartReports (ReportID int PRIMARY KEY, ReportDesc 
 CREATE TABLE IF NOT EXISTS tdSmartReportSectionTypes (TypeID int PRIMARY KEY, TypeDesc varchar(100), FixSortIndex int DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSmartReportSections (SectionID int PRIMARY KEY, ReportID int, SectionDesc varchar(255),
   SectionHeight numeric(10,2), PosIndex int DEFAULT 0, SectionType int, ParentSectionID int DEFAULT 0, DataSource varchar(255),
-  DataSourceParams text, GroupColumn varchar(100), ColorRotation varchar(255), ColumnCount int DEFAULT 0, RowCountType int DEFAULT 0,
+  DataSourceParams text, GroupColumn varchar(100), GroupColumnDesc varchar(255), ColorRotation varchar(255), ColumnCount int DEFAULT 0, RowCountType int DEFAULT 0,
   MaxRowCount int DEFAULT 0, PageBreak int DEFAULT 0, PageBreakCondition int DEFAULT 0, PageBreakConditionInvert int DEFAULT 0,
   ShowConditionID int DEFAULT 0, Invert int DEFAULT 0, IsMainDataSource int DEFAULT 0, GUID varchar(50), ReferenceGUID varchar(50),
   FixSortColumn varchar(100), FixSortDirection int DEFAULT 0);
@@ -2097,6 +2101,28 @@ INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldL
 INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) VALUES
   (9201, 'Text', 'Leadliste'), (9202, 'DataField', 'Leadnummer'), (9203, 'BarCodeField', 'Leadnummer'), (9203, 'BarcodeType', '8'),
   (9204, 'AggregationType', '0');
+-- 098 the SmartReports dialog: the generic save of tdSmartReports (web/ie50/system/smartreports/
+-- table.xml), then SmartReportNew (a new report's owner and page settings; a copy's sections,
+-- texts and formats; the owner of a report changed by its owner or an admin); standard reports
+-- (tdStandardSmartReports) are not edited. A report is entity 6250 (owner column Owner); its
+-- delete is checked by SmartReportDelete.
+ALTER TABLE tdSmartReports ADD COLUMN IF NOT EXISTS Owner varchar(50), ADD COLUMN IF NOT EXISTS LabelPrintEntity varchar(100),
+  ADD COLUMN IF NOT EXISTS ReportGroup varchar(100), ADD COLUMN IF NOT EXISTS ShowInMenu integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS AllowWebportal integer NOT NULL DEFAULT 0;
+ALTER TABLE tdSmartReportPageSettings ADD COLUMN IF NOT EXISTS SettingID integer;
+ALTER TABLE tdSmartReportFields ADD COLUMN IF NOT EXISTS ReportID integer;
+ALTER TABLE tdSmartReportFormats ADD COLUMN IF NOT EXISTS FormatDesc varchar(255);
+CREATE TABLE IF NOT EXISTS tdSmartReportFieldTexts (FieldID integer, TextName varchar(100), LanguageID varchar(10), TextContent text);
+CREATE TABLE IF NOT EXISTS tdSmartReportFormatStyles (FormatID integer, StyleTag varchar(100), StyleContent text);
+CREATE TABLE IF NOT EXISTS tdStandardSmartReports (ReportID integer PRIMARY KEY);
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DBOwnerField)
+  VALUES ('SmartReports', 6250, 'tdSmartReports', 'ReportID', 1, 'Owner') ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('SmartReports', 'Berichte', 'SmartReports', -1);
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('SmartReports', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'system/smartreports/table.xml', 'tdSmartReports', 'ReportID', 1, 1),
+  ('SmartReports', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.SmartReportNew', NULL, NULL, NULL, 0, 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('EntityDelete', 'SmartReports', 2, 1, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.SmartReportDelete');
 
 -- ---------------------------------------------------------------------------------------------
 -- 116 PPS orders (positions as a tree over ParentPosID, states), work plans and their positions
@@ -2846,7 +2872,7 @@ INSERT INTO tdCMSSiteTypeCreateProspectFields (SiteTypeID, FieldName, Mandetory,
 -- data views (DataViewData events of 049 by view name: before fills temp rows and adds fields,
 -- after fills the computed values; EntityHistoryRecords and UserAttributes are named per view by
 -- the customer's own views, so they have no row here). The temp rows they write, and the day view
--- "CurrentMonth" over them (ViewOrder the day of the month).
+-- "CurrentMonth" over them (ViewOrder the day of the month); each temp view reads its own rows.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tsDataViewTemp (ClientID varchar(50), TempID integer, TempSubID integer NOT NULL DEFAULT 0,
   DataViewName varchar(100), ViewOrder integer NOT NULL DEFAULT 0);
@@ -2873,12 +2899,59 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('DataViewData', 'Tasks', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.TaskFields'),
   ('DataViewData', 'Tasks', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.TaskFields')
 ON CONFLICT DO NOTHING;
-INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES
-  ('CurrentMonth', 'Aktueller Monat', 'tsDataViewTemp', 'TempID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName, DefaultClause) VALUES
+  ('CurrentMonth', 'Aktueller Monat', 'tsDataViewTemp', 'TempID', 'tsDataViewTemp.DataViewName=''CurrentMonth''') ON CONFLICT DO NOTHING;
 INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES
   ('CurrentMonth', 'TempID', 'Tag', 1, '*'), ('CurrentMonth', 'ViewOrder', 'Tag im Monat', 1, '*') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1701, 'Aktueller Monat', 'tsDataViewTemp.ViewOrder') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1701, 'CurrentMonth') ON CONFLICT DO NOTHING;
+-- The documents view: Document turns each document into its link (DocumentContent, computed).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'Documents', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.Document'),
+  ('DataViewData', 'Documents', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.Document');
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES ('Documents', 'Dokumente', 'tdDocuments', 'DocumentID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category, CustomField) VALUES
+  ('Documents', 'DocumentID', 'Dokument', 1, '*', 0), ('Documents', 'DocumentType', 'Typ', 1, '*', 0), ('Documents', 'DocumentDesc', 'Bezeichnung', 0, '*', 0),
+  ('Documents', 'DocumentContent', 'Inhalt', 0, '*', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1702, 'Dokumente', 'tdDocuments.DocumentID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1702, 'Documents') ON CONFLICT DO NOTHING;
+-- The product list view: ProductListTemp puts the products of a product list (tdProductLists, the
+-- view's user member ProductList) into the client's temp rows.
+CREATE TABLE IF NOT EXISTS tdProductLists (ProductListID integer PRIMARY KEY, ProductListDesc varchar(255), AddressID integer NOT NULL DEFAULT 0,
+  PortalSubID integer NOT NULL DEFAULT 0, PortalSubType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductListPositions (PosID integer PRIMARY KEY, ProductListID integer, PosIndex integer NOT NULL DEFAULT 0,
+  ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'ProductListTemp', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ProductListTemp');
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName, DefaultClause) VALUES
+  ('ProductListTemp', 'Produktliste', 'tsDataViewTemp', 'TempID', 'tsDataViewTemp.DataViewName=''ProductListTemp''') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES ('ProductListTemp', 'TempID', 'Artikel', 1, '*') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1703, 'Produktliste', 'tsDataViewTemp.TempID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1703, 'ProductListTemp') ON CONFLICT DO NOTHING;
+-- The mail view: EMailDataview fills the computed mail columns (body, addresses, priority, attachments)
+-- of each mail (tdMailInfos) from the loaded mail.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'EMail', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.EMailDataview'),
+  ('DataViewData', 'EMail', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.EMailDataview');
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES ('EMail', 'E-Mails', 'tdMailInfos', 'MailID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category, CustomField)
+  SELECT 'EMail', f, f, 0, '*', CASE WHEN f IN ('MailID', 'Subject') THEN 0 ELSE -1 END FROM (VALUES ('MailID'), ('Subject'), ('MailBody'), ('EMailFrom'),
+  ('EMailTo'), ('EMailCC'), ('EMailBCC'), ('EMailFromAlias'), ('EMailToAlias'), ('EMailCCAlias'), ('EMailBCCAlias'), ('EMailFromAliasMail'),
+  ('EMailToAliasMail'), ('EMailCCAliasMail'), ('EMailBCCAliasMail'), ('Priority'), ('PriorityShort'), ('Documents'), ('DocumentsLink'),
+  ('HasDocumentsFlag'), ('ReceivedDateDayMonth'), ('ReceivedDateTimeShort'), ('MailRead')) v(f) ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1704, 'E-Mails', 'tdMailInfos.MailID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1704, 'EMail') ON CONFLICT DO NOTHING;
+-- The search history view: EntityHistoryFields describes each search a user ran on an entity
+-- (tsEntitySearchHistory: the search's values as XML).
+CREATE TABLE IF NOT EXISTS tsEntitySearchHistory (SearchID integer PRIMARY KEY, EntityName varchar(100), UserName varchar(50), SearchDate timestamp,
+  SearchParams text);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'EntitySearchHistory', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.EntityHistoryFields');
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES ('EntitySearchHistory', 'Suchen', 'tsEntitySearchHistory', 'SearchID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category, CustomField) VALUES
+  ('EntitySearchHistory', 'EntityName', 'Bereich', 0, '*', 0), ('EntitySearchHistory', 'SearchDesc', 'Suche', 0, '*', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1705, 'Suchen', 'tsEntitySearchHistory.SearchID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1705, 'EntitySearchHistory') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 029 shopping cart: site type 29 (class 17) adds products to the visitor's cart (site 29), site
@@ -3674,6 +3747,24 @@ INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementInd
 INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (820, 'PPPClientID', 'client'),
   (820, 'PPPSecret', 'secret'), (820, 'Sandbox', '-1'), (820, 'ConfirmationPageID', '82'),
   (820, 'TransactionDescription', 'Webshop') ON CONFLICT DO NOTHING;
+-- PayPal Express (element type 824, element 3101 on page 3101): the PayPal button of the visitor's
+-- cart (its gross sum, the cart as reference); on approval the order is created, checked against
+-- PayPal's order (Orders API v2), captured, and the order mail gets the PDFs of the coupons sold in
+-- the cart (their print layout's document).
+-- A refused payment deletes the order again, which the delete journal keeps.
+CREATE TABLE IF NOT EXISTS tdOrderDeleteJournal (DeleteID integer PRIMARY KEY, NumberRange varchar(50), OrderNumber varchar(50), UserName varchar(50),
+  DeleteDate timestamp, OrderTypeDesc varchar(100), CustomerNumber varchar(50), Matchcode varchar(100), OrderSumGross numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCouponPrintLayouts (LayoutID integer PRIMARY KEY, CouponID integer, IsDefault smallint NOT NULL DEFAULT 0,
+  PreviewDocumentID integer NOT NULL DEFAULT 0, DocumentID integer NOT NULL DEFAULT 0);
+ALTER TABLE tdWPShoppingCartPos ADD COLUMN IF NOT EXISTS SaleCouponID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SaleCouponLayoutID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SaleCouponValue numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SaleCouponText varchar(1000);
+INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
+  (824, 'PayPalExpress', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus', 'dorrador.FrontendApp.WebPortal.Elements.PPExpress.PayPalExpress') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (3101, 1, 'PayPal Express') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
+  (3101, 1, 3101, 0, 1, 'PayPalExpress', 824) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (3101, 'ClientID', 'client'), (3101, 'Secret', 'secret'),
+  (3101, 'Sandbox', '-1'), (3101, 'SuccessPageID', '82'), (3101, 'ErrorPageID', '82'), (3101, 'Await', '-1') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 014 FrontendApp.Webshop.ASPWebshop: what the shop's product list and cart read of a product
@@ -3795,6 +3886,40 @@ ALTER TABLE tdLeads ADD COLUMN IF NOT EXISTS LeadTransferProtocoll text, ADD COL
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('BusinessLink2', 'TransferSalesContact', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferSalesContact')
   ON CONFLICT DO NOTHING;
+-- 075 BusinessLinkMethods, the business link's entry: a partner system calls a method for an access
+-- area (the user it logs in as, through the licence check, is a registry setting) as a caller
+-- (customer, supplier, employee, partner by number) with its password (tdBusinessLinkPasswords);
+-- the method must be granted (tdBusinessLinkAccess, '*' rows of the caller or of all callers) and
+-- is processed at once unless tsBusinessLinkMethods says otherwise; each call is journalled
+-- (tdBusinessLinkRequestJournal) and reaches the BusinessLink/BusinessLink2 handlers by method name.
+-- The other way, a call into a supplier's system goes to the link of its password row (OutURL ...).
+CREATE TABLE IF NOT EXISTS tdBusinessLinkPasswords (RecordID integer, EntityID integer, InPassword varchar(255), Accept smallint NOT NULL DEFAULT 0,
+  OwnPermissions smallint NOT NULL DEFAULT 0, Impersonate smallint NOT NULL DEFAULT 0, OutURL varchar(255), OutAccessArea varchar(100),
+  OutCallerNumber varchar(50), OutPassword varchar(255), PRIMARY KEY (RecordID, EntityID));
+CREATE TABLE IF NOT EXISTS tdBusinessLinkAccess (RecordID integer, EntityID integer, MethodName varchar(100), PermissionName varchar(100),
+  Accept smallint NOT NULL DEFAULT 0, Process smallint NOT NULL DEFAULT 0, TaskUser varchar(50), PRIMARY KEY (RecordID, EntityID, MethodName, PermissionName));
+CREATE TABLE IF NOT EXISTS tdBusinessLinkRequestJournal (RequestID integer PRIMARY KEY, RequestDate timestamp, RequestMethod varchar(100),
+  RecordNumber varchar(50), EntityID integer NOT NULL DEFAULT 0, RecordID integer NOT NULL DEFAULT 0, RequestData text, Result integer NOT NULL DEFAULT 0, Message text);
+CREATE TABLE IF NOT EXISTS tsBusinessLinkMethods (MethodName varchar(100) PRIMARY KEY, MethodDesc varchar(255), DirectProcess smallint NOT NULL DEFAULT 0);
+INSERT INTO tsBusinessLinkMethods (MethodName, MethodDesc) VALUES ('TransferSalesContact', 'Kontakt eines Partners') ON CONFLICT DO NOTHING;
+INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (0, 0, 'TransferSalesContact', '*', -1, -1) ON CONFLICT DO NOTHING;
+-- 010 TransferProducts (BusinessLink2/TransferProducts): a supplier names products of its system,
+-- which are fetched from it (GetTransferProducts) and imported with their units, group,
+-- descriptions and the supplier's prices and discounts (table definition web/ie50/Transfer/products).
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ProductERPID varchar(50), ADD COLUMN IF NOT EXISTS CreationDate timestamp,
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdProductGroups ADD COLUMN IF NOT EXISTS ProductGroupDesc varchar(255);
+ALTER TABLE tdProductSuppliers ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS ProductPurchaseNumber varchar(100),
+  ADD COLUMN IF NOT EXISTS ProductPurchaseName1 varchar(255), ADD COLUMN IF NOT EXISTS ProductPurchaseName2 varchar(255),
+  ADD COLUMN IF NOT EXISTS PriceDate timestamp, ADD COLUMN IF NOT EXISTS PurchaseUnit varchar(50);
+CREATE TABLE IF NOT EXISTS tdProductSupplierPrices (PriceID integer PRIMARY KEY, SupplierID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductSupplierDiscounts (DiscountID integer PRIMARY KEY, SupplierID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('BusinessLink2', 'TransferProducts', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferProducts');
+INSERT INTO tsBusinessLinkMethods (MethodName, MethodDesc) VALUES ('TransferProducts', 'Artikel eines Lieferanten') ON CONFLICT DO NOTHING;
+INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (0, 0, 'TransferProducts', '*', -1, -1) ON CONFLICT DO NOTHING;
 
 -- 118 BusinessTasks.PrintServices: what the print-form export/import reads and writes of a form
 -- and of a section's cells.
