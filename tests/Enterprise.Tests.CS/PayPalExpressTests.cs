@@ -37,7 +37,7 @@ public class PayPalExpressTests
             string sHTML = osHTML.sString;
             Assert.Contains("<script src=\"https://www.paypal.com/sdk/js?client-id=client&currency=EUR\"></script>", sHTML);
             Assert.Contains("reference_id: '" + lCartID + "'", sHTML);
-            Assert.Contains("amount: {value: '30.00'}", sHTML);
+            Assert.Contains("amount: {value: '35.70'}", sHTML);
         }
         finally
         {
@@ -66,7 +66,7 @@ public class PayPalExpressTests
             DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsUserPreferences (Preference, UserName, PrefValue) VALUES ('BasePayPal_URL', '*', '" + oServer.BaseUrl + "')");
             foreach (string s in new[] { "ORD-31A;" + lCartID, "ORD-31B;" + (lCartID + 1) })
                 oServer.Orders[s.Split(';')[0]] = JObject.Parse("{\"id\":\"" + s.Split(';')[0] + "\",\"status\":\"APPROVED\",\"purchase_units\":[{\"reference_id\":\"" + s.Split(';')[1] +
-                    "\",\"amount\":{\"currency_code\":\"EUR\",\"value\":\"30.00\"}}]}");
+                    "\",\"amount\":{\"currency_code\":\"EUR\",\"value\":\"35.70\"}}]}");
             try
             {
                 // An approved order of another cart: nothing is captured, the cart stays a cart.
