@@ -787,6 +787,21 @@ ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS SumPosID integer;
 ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS OpenItemChanged smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdDebitAdviceBaseData (BaseDataName varchar(100), DivisionNr integer, BaseDataValue varchar(255),
   PRIMARY KEY (BaseDataName, DivisionNr));
+-- 057: debit advice batches (SEPAAdvice) and customer payment batches (SEPADebtPayment), their positions
+CREATE TABLE IF NOT EXISTS tdDebitAdviceBatches (BatchID integer PRIMARY KEY, BatchNumber varchar(50), BatchState integer NOT NULL DEFAULT 0,
+  DivisionNumber integer, DueDate timestamp, BookingDate timestamp, SEPAAdviceType integer NOT NULL DEFAULT 0, OutputType integer,
+  BankAccountID integer, OutputContent bytea, OutputFileName varchar(255), OutputReportData text);
+CREATE TABLE IF NOT EXISTS tdDebitAdviceBatchPos (PosID integer PRIMARY KEY);
+ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS CustomerBankID integer,
+  ADD COLUMN IF NOT EXISTS DebitAdviceDesc varchar(255), ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS DebitAdviceAmount numeric(19,4),
+  ADD COLUMN IF NOT EXISTS SumPosID integer, ADD COLUMN IF NOT EXISTS ErrorText text;
+CREATE TABLE IF NOT EXISTS tdPaymentDebtBatches (BatchID integer PRIMARY KEY, BatchNumber varchar(50), BatchState integer NOT NULL DEFAULT 0,
+  DivisionNumber integer, DueDate timestamp, BookingDate timestamp, OutputType integer, BankAccountID integer, OutputContent bytea,
+  OutputFileName varchar(255), OutputReportData text);
+CREATE TABLE IF NOT EXISTS tdPaymentDebtBatchPos (PosID integer PRIMARY KEY);
+ALTER TABLE tdPaymentDebtBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS CustomerBankID integer,
+  ADD COLUMN IF NOT EXISTS PaymentDesc varchar(255), ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS PaymentAmount numeric(19,4),
+  ADD COLUMN IF NOT EXISTS SumPosID integer, ADD COLUMN IF NOT EXISTS ProcessFlag integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ErrorText text;
 -- 057: the SEPA file of a payment batch is written by SEPAPayment, a before-handler of the
 -- payment proposal's batch processing (056 PaymentProposalProcess raises it).
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
@@ -1467,7 +1482,8 @@ CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY,
 CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdCollectiveInvoiceTypes (InvoiceName varchar(50) PRIMARY KEY, InvoiceDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdBankData (BankDataID integer PRIMARY KEY, CustomerID integer, BankIBAN varchar(34), BankBIC varchar(11),
-  SEPAMandat varchar(50), SEPADate timestamp);
+  SEPAMandat varchar(50), SEPADate timestamp, BankAccountOwner varchar(100), SEPASequenceType integer NOT NULL DEFAULT 0,
+  SEPAAdviceType integer, ChangeDate timestamp, CreationDate timestamp);
 CREATE TABLE IF NOT EXISTS tdAttributes (AttributeName varchar(100) PRIMARY KEY, AttributeDesc varchar(255), AttributeType integer NOT NULL DEFAULT 0,
   FieldEntity integer NOT NULL DEFAULT 0, FieldEntityDescType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdAttributeTargets (AttributeName varchar(100), AttributeEntity integer);
