@@ -1743,6 +1743,23 @@ ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS SessionID integer, ADD 
   ADD COLUMN IF NOT EXISTS DocumentNumber varchar(50);
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostAccounting smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS DefaultCostCenterID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DefaultCostObjectiveID integer NOT NULL DEFAULT 0;
+-- 058 periodic bookings: the templates (IntervalType 0 monthly, 1 every two months, 2 quarterly, 3 half-yearly,
+-- 4 yearly, from StartPeriod to EndPeriod), their splits and cost allocations (SessionPosID: the template's
+-- PosID), and the journal of the positions made from them, one per template and period.
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingPos (PosID integer PRIMARY KEY, PeriodicBookingDesc varchar(50), PeriodicBookingGroup varchar(50),
+  DivisionNr integer, UserName varchar(50), InActive smallint NOT NULL DEFAULT 0, StartPeriod integer, EndPeriod integer,
+  IntervalType integer NOT NULL DEFAULT 0, DocumentNumber varchar(50), TemplateID integer NOT NULL DEFAULT 0,
+  DebitAccountType integer NOT NULL DEFAULT 0, DebitAccount integer NOT NULL DEFAULT 0, CreditAccountType integer NOT NULL DEFAULT 0,
+  CreditAccount integer NOT NULL DEFAULT 0, BookingAmount numeric(19,4) NOT NULL DEFAULT 0, BookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  BookingDirection integer NOT NULL DEFAULT 0, BookingDate timestamp, CurrUnit varchar(10), BookingText varchar(255), BookingMemo text,
+  TaxType integer NOT NULL DEFAULT 0, TaxDirection integer NOT NULL DEFAULT 0, TaxKey integer, TaxAmount numeric(19,4) NOT NULL DEFAULT 0,
+  OpenItemType integer NOT NULL DEFAULT 0, OpenItemNumber varchar(50), PaymentCondition integer NOT NULL DEFAULT 0,
+  BookingSplitNet integer NOT NULL DEFAULT 0, BalanceCarry integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosSplit (SplitPosID integer PRIMARY KEY, SessionPosID integer, AccountType integer, Account integer,
+  BookingAmount numeric(19,4) NOT NULL DEFAULT 0, BookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, BookingText varchar(255));
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosCostAcc (PosID integer PRIMARY KEY, SessionPosID integer, CostCenterID integer NOT NULL DEFAULT 0,
+  CostObjectiveID integer NOT NULL DEFAULT 0, ProjectID integer NOT NULL DEFAULT 0, Amount numeric(19,4) NOT NULL DEFAULT 0, Percentage numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingJournal (PosID integer, SessionPosID integer, Period integer, PosIndex integer, PRIMARY KEY (PosID, Period));
 
 -- ---------------------------------------------------------------------------------------------
 -- Report lists, part 2 (issue 8): the report classes of 127-131, 133, 134, 136, 138, 139 by their

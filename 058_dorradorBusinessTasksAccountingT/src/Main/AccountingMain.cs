@@ -245,9 +245,10 @@ namespace dorrador.BusinessTasks.Accounting.Main
 			return true;
 		}
 
-		/// <summary>The booking template's filled values (tdBookingTemplates) over the position's.</summary>
+		/// <summary>The booking template's filled values (tdBookingTemplates) over the position's; none for template 0.</summary>
 		public bool bInitTemplateValues(ClientInfo oClientInfo, int lTemplateID)
 		{
+			if (lTemplateID == 0) return true;
 			Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*", "tdBookingTemplates", "TemplateID=@TemplateID", new QueryParams("TemplateID", lTemplateID));
 			if (rs.EOF)
 			{
