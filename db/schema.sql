@@ -1760,6 +1760,17 @@ CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosSplit (SplitPosID integer PRIMARY
 CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosCostAcc (PosID integer PRIMARY KEY, SessionPosID integer, CostCenterID integer NOT NULL DEFAULT 0,
   CostObjectiveID integer NOT NULL DEFAULT 0, ProjectID integer NOT NULL DEFAULT 0, Amount numeric(19,4) NOT NULL DEFAULT 0, Percentage numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPeriodicBookingJournal (PosID integer, SessionPosID integer, Period integer, PosIndex integer, PRIMARY KEY (PosID, Period));
+-- 058 GDPdU export: the tables of an export group (period, division and filter columns), their columns,
+-- the relations between columns, and the archives made (the zip in ExportFile).
+CREATE TABLE IF NOT EXISTS tdGDPdUExportTable (GDPdUExportTableID integer PRIMARY KEY, GDPdUExportGroupID integer, Enabled smallint NOT NULL DEFAULT 1,
+  ExportName varchar(100), ExportDesc varchar(255), DBTableName varchar(100), DBTableIndexColumn varchar(100), ExportFileName varchar(100),
+  PeriodColumn varchar(100), DivisionColumn varchar(100), SQLFilter text);
+CREATE TABLE IF NOT EXISTS tdGDPdUExportColumn (GDPdUExportColumnID integer PRIMARY KEY, GDPdUExportTableID integer, Enabled smallint NOT NULL DEFAULT 1,
+  Name varchar(100), NameExport varchar(100), Description varchar(255));
+CREATE TABLE IF NOT EXISTS tdGDPdUExportTableRelation (GDPdUExportColumnID_From integer, GDPdUExportColumnID_To integer,
+  PRIMARY KEY (GDPdUExportColumnID_From, GDPdUExportColumnID_To));
+CREATE TABLE IF NOT EXISTS tdGDPdUExport (GDPdUExportID integer PRIMARY KEY, Name varchar(100), Version varchar(50), DivisionNr integer,
+  PeriodFrom varchar(20), PeriodTo varchar(20), ExportFileName varchar(255), ExportFileSize integer, ExportFile bytea, CreationUser varchar(50));
 
 -- ---------------------------------------------------------------------------------------------
 -- Report lists, part 2 (issue 8): the report classes of 127-131, 133, 134, 136, 138, 139 by their

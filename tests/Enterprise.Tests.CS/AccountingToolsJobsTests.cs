@@ -67,4 +67,74 @@ public class AccountingToolsJobsTests
             a.Add(rs["DocumentNumber"].sValue + ";" + rs["BookingText"].sValue + ";" + rs["BookingAmount"].sValue + ";" + rs["PosState"].sValue);
         return string.Join("|", a);
     }
+    // ---- GDPdU export --------------------------------------------------------------------------
+
+    /// <summary>Export group 29: the ledger journal (rows GD29-*) with four columns; journal rows in 03, 04 and 07/2029.</summary>
+    static void mSetGDPdU(ClientInfo oClientInfo, string sDesc)
+    {
+        Exec(oClientInfo, "DELETE FROM tdGDPdUExportColumn WHERE GDPdUExportTableID=2900001");
+        Exec(oClientInfo, "DELETE FROM tdGDPdUExportTable WHERE GDPdUExportTableID=2900001");
+        Exec(oClientInfo, "DELETE FROM tdGDPdUExport WHERE Name='GDPdU 29'");
+        Exec(oClientInfo, "DELETE FROM tdBookingJournalPos WHERE PosID BETWEEN 2900001 AND 2900003");
+        Exec(oClientInfo, "DELETE FROM tdPeriods WHERE Period BETWEEN 2029001 AND 2029012");
+        for (int m = 1; m <= 12; m++)
+            Exec(oClientInfo, string.Format("INSERT INTO tdPeriods(Period,StartDate,EndDate) VALUES ({0},'{1:yyyy-MM-dd}','{2:yyyy-MM-dd}')",
+                2029000 + m, new DateTime(2029, m, 1), new DateTime(2029, m, 1).AddMonths(1).AddDays(-1)));
+        Exec(oClientInfo, "INSERT INTO tdBookingJournalPos(PosID,AccountType,AccountID,DivisionNr,BookingDate,BookingPeriod,DebitAmountInternal,BookingText,DocumentNumber) VALUES " +
+            "(2900001,1,4210,1,'2029-03-01',2029003,800.456,'Miete \"März\"','GD29-1'),(2900002,1,4360,1,'2029-04-15',2029004,150,'Versicherung','GD29-2')," +
+            "(2900003,1,4210,1,'2029-07-01',2029007,800,'Miete Juli','GD29-3')");
+        Exec(oClientInfo, "INSERT INTO tdGDPdUExportTable(GDPdUExportTableID,GDPdUExportGroupID,Enabled,ExportName,ExportDesc,DBTableName,DBTableIndexColumn,ExportFileName,PeriodColumn,DivisionColumn,SQLFilter) VALUES " +
+            "(2900001,29,1,'Buchungsjournal'," + (sDesc == null ? "NULL" : "'" + sDesc + "'") + ",'tdBookingJournalPos','PosID','journal','BookingPeriod','DivisionNr','SELECT PosID FROM tdBookingJournalPos WHERE DocumentNumber LIKE ''GD29%''')");
+        Exec(oClientInfo, "INSERT INTO tdGDPdUExportColumn(GDPdUExportColumnID,GDPdUExportTableID,Enabled,Name,NameExport,Description) VALUES " +
+            "(2900001,2900001,1,'PosID','Nr','Buchungsnummer'),(2900002,2900001,1,'BookingDate',NULL,'Datum'),(2900003,2900001,1,'DebitAmountInternal','Soll','Soll')," +
+            "(2900004,2900001,1,'BookingText','Text','Text'),(2900005,2900001,0,'AccountID','Konto','Konto')");
+    }
+
+    static GDPdUExport.GDPdUExportParams moGDPdUParams(string sFrom)
+    {
+        string sDTDPath = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "gdpdu29dtd") + System.IO.Path.DirectorySeparatorChar;
+        System.IO.Directory.CreateDirectory(sDTDPath);
+        System.IO.File.WriteAllText(sDTDPath + "gdpdu-01-08-2002.dtd", "<!ELEMENT DataSet (Version, DataSupplier?, Media+)>");
+        return new GDPdUExport.GDPdUExportParams
+        {
+            sPathTEMP = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "gdpdu29_" + Guid.NewGuid().ToString("N")) + System.IO.Path.DirectorySeparatorChar,
+            sDTDPath = sDTDPath, sDTDPath_HTTP = "http://127.0.0.1/dtd/", sZIPName = "gdpdu29.zip", sExportName = "GDPdU 29", sExportVersion = "1.0",
+            sPeriodFrom = sFrom, sPeriodTo = "2029006", sExportGroups = "29, x", lDevisionNr = 1, bContainsHeader = true, lValueDecimals = 2
+        };
+    }
+
+    [Fact]
+    public void GDPdUExportZipsTheJournalOfThePeriodsWithItsIndex()
+    {
+        var oClientInfo = goSession();
+        mSetGDPdU(oClientInfo, "Journal der Buchungen");
+        var oParams = moGDPdUParams("2029001");
+        var oCulture = System.Threading.Thread.CurrentThread.CurrentCulture;
+        System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+        try { Assert.True(GDPdUExport.bCreateExport(oClientInfo, ref oParams), oClientInfo.oErrors.sErrText()); }
+        finally { System.Threading.Thread.CurrentThread.CurrentCulture = oCulture; }
+        Assert.False(System.IO.Directory.Exists(oParams.sPathTEMP));
+        byte[] abZip = (byte[])DataMethods.gvntGetDBValue(oClientInfo, "ExportFile", "tdGDPdUExport", "Name='GDPdU 29'");
+        Assert.Equal(oParams.lZIPSize, abZip.Length);
+        var oFiles = new System.Collections.Generic.Dictionary<string, string>();
+        using (var oZip = new System.IO.Compression.ZipArchive(new System.IO.MemoryStream(abZip)))
+            foreach (var e in oZip.Entries) oFiles[e.Name] = new System.IO.StreamReader(e.Open()).ReadToEnd();
+        Assert.Equal(new[] { "gdpdu-01-08-2002.dtd", "index.xml", "journal.csv" }, new System.Collections.Generic.SortedSet<string>(oFiles.Keys));
+        // 03 and 04/2029 of the filtered rows, the disabled column left out, amounts rounded, quotes turned.
+        Assert.Equal("Nr;BookingDate;Soll;Text\n2900001;01.03.2029;800,46;\"Miete 'März'\";\n2900002;15.04.2029;150;\"Versicherung\";\n", oFiles["journal.csv"].Replace("\r", ""));
+        var oIndex = new System.Xml.XmlDocument();
+        oIndex.LoadXml(oFiles["index.xml"]);
+        Assert.Equal("gdpdu-01-08-2002.dtd", oIndex.DocumentType.SystemId);
+        Assert.Equal("30.06.2029", oIndex.SelectSingleNode("//Table/Validity/Range/To").InnerText);
+        Assert.Equal("Nr", oIndex.SelectSingleNode("//VariablePrimaryKey/Name").InnerText);
+        Assert.Equal("Datum|Soll|Text", string.Join("|", System.Linq.Enumerable.Select(System.Linq.Enumerable.Cast<System.Xml.XmlNode>(oIndex.SelectNodes("//VariableColumn/Description")), n => n.InnerText)));
+        Assert.Equal("2", oIndex.SelectSingleNode("//VariableColumn/Numeric/Accuracy").InnerText);
+
+        // A table without a description is a configuration fault: no archive is stored.
+        mSetGDPdU(oClientInfo, null);
+        oParams = moGDPdUParams("2029001");
+        Assert.False(GDPdUExport.bCreateExport(oClientInfo, ref oParams));
+        Assert.Contains("Konfiguration fehlerhaft: tsEntities.ItemDescription", oClientInfo.oErrors.sErrText());
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "GDPdUExportID", "tdGDPdUExport", "Name='GDPdU 29'"));
+    }
 }
