@@ -1120,6 +1120,7 @@ CREATE TABLE IF NOT EXISTS tdMailRuleConditions (MailRuleID integer, MailConditi
 CREATE TABLE IF NOT EXISTS tdMailRuleConditionProperties (MailRuleID integer, MailConditionName varchar(100), ConditionName varchar(100), ConditionProp varchar(1000));
 CREATE TABLE IF NOT EXISTS tdMailRuleActions (MailRuleID integer, MailActionName varchar(100), UseAction smallint NOT NULL DEFAULT -1);
 CREATE TABLE IF NOT EXISTS tdMailRuleActionProperties (MailRuleID integer, MailActionName varchar(100), ActionName varchar(100), ActionProp varchar(1000));
+CREATE TABLE IF NOT EXISTS tdMailRuleAutoAnswerLog (MailRuleID integer, SendDate timestamp, EMail varchar(1000));
 CREATE TABLE IF NOT EXISTS tsMailRuleConditions (MailRuleConditionName varchar(100) PRIMARY KEY, BusinessTask varchar(255), BusinessTaskFullName varchar(255));
 CREATE TABLE IF NOT EXISTS tsMailRuleActions (MailRuleActionName varchar(100) PRIMARY KEY, BusinessTask varchar(255), BusinessTaskFullName varchar(255));
 INSERT INTO tsMailRuleConditions VALUES
