@@ -3844,6 +3844,9 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
 -- 118 BusinessTasks.PrintServices: what the print-form export/import reads and writes of a form
 -- and of a section's cells.
 ALTER TABLE tdPrintForms ADD COLUMN IF NOT EXISTS DesignType integer NOT NULL DEFAULT 0;
+-- The forms an order prints with (gsGetFormsToPrint): the order's customer group, the customer's own form.
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS CustomerGroup varchar(50);
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS PrintVariants integer NOT NULL DEFAULT 0;
 -- Print batches (tsPrintBatches), their positions (tsPrintBatch: the record, its form in Parameter)
 -- and the batch types naming the IBatchPrintState class run once a batch is printed.
 CREATE TABLE IF NOT EXISTS tsPrintBatchTypes (BatchTypeID integer PRIMARY KEY, BatchTypeDesc varchar(100), BatchCommitPage varchar(255),

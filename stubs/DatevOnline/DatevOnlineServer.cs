@@ -1,6 +1,7 @@
 // Stands for the DATEV online API (the endpoints 106 DatevService calls on its booking-data transfer
 // path): the token endpoint of api.datev.de, accounting-clients (clients) and accounting-dxso-jobs
-// (create a job, upload files, finalize, status). An HttpListener on 127.0.0.1 answering from an
+// (create a job, upload files, finalize, status), accounting-documents (an order's PDF put under its
+// document id). An HttpListener on 127.0.0.1 answering from an
 // in-memory store; the client is pointed at it by the general property DATEVOnline_URL = BaseUrl.
 using System;
 using System.Collections.Generic;
@@ -27,6 +28,8 @@ namespace DatevOnlineServer
         readonly HttpListener moListener = new HttpListener();
         public readonly List<JObject> Clients = new List<JObject>();
         public readonly Dictionary<string, Job> Jobs = new Dictionary<string, Job>();
+        /// <summary>Documents put: "client/document id" -> metadata, file name and content (Latin-1).</summary>
+        public readonly Dictionary<string, Tuple<string, string, string>> Documents = new Dictionary<string, Tuple<string, string, string>>();
         public string ClientCredentials = "app:secret", Code = "code-1", AccessToken = "at-1", RefreshToken = "rt-1";
         public string BaseUrl { get; }
 
@@ -96,6 +99,15 @@ namespace DatevOnlineServer
                 Jobs[sJobId] = new Job { ClientId = m.Groups[1].Value, ImportType = (string)oJson["import_type"], AccountingMonth = (string)oJson["accounting_month"] };
                 lStatus = 201;
                 return new JObject { ["id"] = sJobId, ["datev_chart_of_accounts"] = 4, ["ledger_folder_names"] = new JArray("Eingangsrechnungen", "Ausgangsrechnungen") }.ToString();
+            }
+            if (sMethod == "PUT" && (m = Regex.Match(sPath, "^/documents/platform/v2/clients/([^/]+)/documents/([^/]+)$")).Success)
+            {
+                var oParts = Parts(sBody, oRequest.ContentType);
+                if (!oParts.ContainsKey("file") || !oParts.ContainsKey("metadata")) { lStatus = 400; return "{\"error\":\"bad_request\",\"error_description\":\"No file.\"}"; }
+                Documents[m.Groups[1].Value + "/" + m.Groups[2].Value] = Tuple.Create(oParts["metadata"].Item2, oParts["file"].Item1, oParts["file"].Item2);
+                lStatus = 201;
+                return new JObject { ["id"] = m.Groups[2].Value, ["files"] = new JArray(new JObject { ["name"] = oParts["file"].Item1,
+                    ["upload_date"] = DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ssZ") }) }.ToString();
             }
             if (!(m = Regex.Match(sPath, "^/dxso-jobs/platform/v2/clients/([^/]+)/dxso-jobs/([^/]+)(/files)?$")).Success
                 || !Jobs.TryGetValue(m.Groups[2].Value, out Job oJob) || oJob.ClientId != m.Groups[1].Value)
