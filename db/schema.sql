@@ -1772,6 +1772,15 @@ CREATE TABLE IF NOT EXISTS tdGDPdUExportTableRelation (GDPdUExportColumnID_From 
   PRIMARY KEY (GDPdUExportColumnID_From, GDPdUExportColumnID_To));
 CREATE TABLE IF NOT EXISTS tdGDPdUExport (GDPdUExportID integer PRIMARY KEY, Name varchar(100), Version varchar(50), DivisionNr integer,
   PeriodFrom varchar(20), PeriodTo varchar(20), ExportFileName varchar(255), ExportFileSize integer, ExportFile bytea, CreationUser varchar(50));
+-- 058 Elster: the VAT return lists (a month or a quarter of a year) with their amounts per return position, the
+-- positions' ELSTER field names, and the log of the authority's replies to a list.
+CREATE TABLE IF NOT EXISTS tdVATDeclarationPos (PosNr integer PRIMARY KEY, Elster varchar(20), ElsterDecimals integer NOT NULL DEFAULT 0,
+  IsTaxPos smallint NOT NULL DEFAULT 0, ElsterVSt smallint NOT NULL DEFAULT 0, OnlyInfo smallint NOT NULL DEFAULT 0, VATShowOnly smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdVATDeclarationList (ListID integer PRIMARY KEY, ListYear integer, ListMonth integer NOT NULL DEFAULT 0,
+  ListQuarter integer NOT NULL DEFAULT 0, ElsterLog text);
+CREATE TABLE IF NOT EXISTS tdVATDeclarationListPos (ListID integer, VATPosNr integer, Amount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ListID, VATPosNr));
+CREATE TABLE IF NOT EXISTS tdElsterLog (LogID integer PRIMARY KEY, VATListID integer, UserName varchar(50), LogDate timestamp, ErrorCode varchar(20),
+  ErrorCode2 varchar(20), Ticket varchar(100), LogText text, ErrorText text);
 
 -- ---------------------------------------------------------------------------------------------
 -- Report lists, part 2 (issue 8): the report classes of 127-131, 133, 134, 136, 138, 139 by their

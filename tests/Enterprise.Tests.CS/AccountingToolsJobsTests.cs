@@ -3,6 +3,7 @@ using System;
 using dorrador.BusinessTasks.Accounting.Tools;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
+using dorrador.Sys.Tools;
 using Xunit;
 
 // Issue 29: 058's periodic bookings, GDPdU export and Elster transfer on data of their own
@@ -136,5 +137,73 @@ public class AccountingToolsJobsTests
         Assert.False(GDPdUExport.bCreateExport(oClientInfo, ref oParams));
         Assert.Contains("Konfiguration fehlerhaft: tsEntities.ItemDescription", oClientInfo.oErrors.sErrText());
         Assert.False(DataMethods.gbDBExists(oClientInfo, "GDPdUExportID", "tdGDPdUExport", "Name='GDPdU 29'"));
+    }
+    // ---- Elster --------------------------------------------------------------------------------
+
+    /// <summary>VAT return list 2900001 (March 2029): turnover 1000 (Kz81), output tax 190, input tax 50 (Kz66); the sender's settings.</summary>
+    static void mSetVATList(ClientInfo oClientInfo, string sVATID)
+    {
+        int lDivision = oClientInfo.oClientProperties.lDivisionNr;
+        Exec(oClientInfo, "DELETE FROM tdVATDeclarationListPos WHERE ListID=2900001");
+        Exec(oClientInfo, "DELETE FROM tdVATDeclarationList WHERE ListID=2900001");
+        Exec(oClientInfo, "DELETE FROM tdElsterLog WHERE VATListID=2900001");
+        Exec(oClientInfo, "DELETE FROM tdVATDeclarationPos WHERE PosNr BETWEEN 2900001 AND 2900003");
+        Exec(oClientInfo, "INSERT INTO tdVATDeclarationPos(PosNr,Elster,ElsterDecimals,IsTaxPos,ElsterVSt) VALUES (2900001,'Kz81',0,0,0),(2900002,NULL,2,-1,0),(2900003,'Kz66',2,-1,-1)");
+        Exec(oClientInfo, "INSERT INTO tdVATDeclarationList(ListID,ListYear,ListMonth) VALUES (2900001,2029,3)");
+        Exec(oClientInfo, "INSERT INTO tdVATDeclarationListPos(ListID,VATPosNr,Amount) VALUES (2900001,2900001,1000),(2900001,2900002,190),(2900001,2900003,50)");
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "VATDeclaration_AllDivisions", 0);
+        foreach (var a in new[] { new[] { "Name", "Muster 29" }, new[] { "Name2", "GmbH" }, new[] { "Street", "Hauptstraße" }, new[] { "Number", "29" },
+            new[] { "PostalCode", "12345" }, new[] { "City", "Köln" }, new[] { "PhoneNr", "0221 29" }, new[] { "EMail", "ust29@example.org" },
+            new[] { "VATID", sVATID }, new[] { "FinanceOfficeNumber", "5117" }, new[] { "TName", "Erika" }, new[] { "TName2", "Muster" },
+            new[] { "JobDescription", "Buchhaltung" }, new[] { "TClientName", "Muster 29 GmbH" } })
+            GeneralProperties.gbSetGeneralProperty(oClientInfo, "VATDeclaration_" + a[0], a[1], lDivision);
+    }
+
+    [Fact]
+    public void ElsterVATReturnHoldsTheListsFiguresAndLogsTheReply()
+    {
+        var oClientInfo = goSession();
+        mSetVATList(oClientInfo, "5117012345678");
+        var oParams = new DynamicObject();
+        oParams.set_Prop("RecordID", 2900001);
+        oParams.set_Prop("Kz10", "-1");
+        string sXml;
+        var oCulture = System.Threading.Thread.CurrentThread.CurrentCulture;
+        System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+        try { sXml = ElsterTransfer.gsGetOnlyDataExportXML(oClientInfo, oParams); }
+        finally { System.Threading.Thread.CurrentThread.CurrentCulture = oCulture; }
+        Assert.Equal("", oClientInfo.oErrors.sErrText());
+        var oXml = new System.Xml.XmlDocument();
+        oXml.LoadXml(sXml);
+        var ns = new System.Xml.XmlNamespaceManager(oXml.NameTable);
+        ns.AddNamespace("e", "http://finkonsens.de/elster/elsteranmeldung/ustva/v2029");
+        Func<string, string> sNode = sPath => oXml.SelectSingleNode("//e:" + sPath, ns)?.InnerText;
+        Assert.Equal("Muster 29 GmbH", sNode("DatenLieferant/e:Name"));
+        Assert.Equal("03", sNode("Zeitraum"));
+        Assert.Equal("5117012345678", sNode("Steuernummer"));
+        Assert.Equal("1", sNode("Kz10"));
+        Assert.Null(sNode("Kz22"));
+        Assert.Equal("ELSTER_HERSTELLER_ID*Erika Muster*Buchhaltung*0221 29**Muster 29 GmbH", sNode("Kz09"));
+        // Turnover without decimals, input tax with two; the payable tax is output less input tax.
+        Assert.Equal("1000", sNode("Kz81"));
+        Assert.Equal("50.00", sNode("Kz66"));
+        Assert.Equal("140.00", sNode("Kz83"));
+
+        // The authority's reply is logged with the list.
+        var oReply = new dorrador.Sys.Xml.XmlDocument();
+        oReply.loadXML("<Antwort><Elster><TransferHeader><TransferTicket>T-29</TransferTicket><RC><Rueckgabe><Code>610301202</Code>" +
+            "<Text>Steuernummer unbekannt</Text></Rueckgabe></RC></TransferHeader></Elster></Antwort>");
+        Assert.True(ElsterTransfer.gbWriteElsterLog(oClientInfo, 2900001, oReply));
+        Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdElsterLog", "VATListID=2900001");
+        Assert.Equal("T-29", rs["Ticket"].sValue);
+        Assert.Equal("610301202", rs["ErrorCode"].sValue);
+        Assert.Equal("Steuernummer unbekannt", rs["ErrorText"].sValue);
+        Assert.Contains("<TransferTicket>T-29</TransferTicket>", rs["LogText"].sValue);
+
+        // A tax number that does not begin with the finance office's number gives no return.
+        oClientInfo = goSession();
+        mSetVATList(oClientInfo, "9198012345678");
+        Assert.Equal("", ElsterTransfer.gsGetOnlyDataExportXML(oClientInfo, oParams));
+        Assert.Contains("die Finanzamtsnummer enthalten", oClientInfo.oErrors.sErrText());
     }
 }
