@@ -22,6 +22,7 @@ public class AccountingToolsJobsTests
     static void mSetPeriodicBookings(ClientInfo oClientInfo)
     {
         int lDivision = oClientInfo.oClientProperties.lDivisionNr;
+        Exec(oClientInfo, "DELETE FROM tdBookingSessions WHERE SessionID IN (SELECT p.SessionID FROM tdBookingSessionPos p INNER JOIN tdPeriodicBookingJournal j ON j.SessionPosID=p.PosID WHERE j.PosID BETWEEN 2900001 AND 2900003)");
         Exec(oClientInfo, "DELETE FROM tdBookingJournalPos WHERE SessionPosID IN (SELECT SessionPosID FROM tdPeriodicBookingJournal WHERE PosID BETWEEN 2900001 AND 2900003)");
         Exec(oClientInfo, "DELETE FROM tdBookingSessionPos WHERE PosID IN (SELECT SessionPosID FROM tdPeriodicBookingJournal WHERE PosID BETWEEN 2900001 AND 2900003)");
         Exec(oClientInfo, "DELETE FROM tdPeriodicBookingJournal WHERE PosID BETWEEN 2900001 AND 2900003");
