@@ -787,6 +787,21 @@ ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS SumPosID integer;
 ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS OpenItemChanged smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdDebitAdviceBaseData (BaseDataName varchar(100), DivisionNr integer, BaseDataValue varchar(255),
   PRIMARY KEY (BaseDataName, DivisionNr));
+-- 057: debit advice batches (SEPAAdvice) and customer payment batches (SEPADebtPayment), their positions
+CREATE TABLE IF NOT EXISTS tdDebitAdviceBatches (BatchID integer PRIMARY KEY, BatchNumber varchar(50), BatchState integer NOT NULL DEFAULT 0,
+  DivisionNumber integer, DueDate timestamp, BookingDate timestamp, SEPAAdviceType integer NOT NULL DEFAULT 0, OutputType integer,
+  BankAccountID integer, OutputContent bytea, OutputFileName varchar(255), OutputReportData text);
+CREATE TABLE IF NOT EXISTS tdDebitAdviceBatchPos (PosID integer PRIMARY KEY);
+ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS CustomerBankID integer,
+  ADD COLUMN IF NOT EXISTS DebitAdviceDesc varchar(255), ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS DebitAdviceAmount numeric(19,4),
+  ADD COLUMN IF NOT EXISTS SumPosID integer, ADD COLUMN IF NOT EXISTS ErrorText text;
+CREATE TABLE IF NOT EXISTS tdPaymentDebtBatches (BatchID integer PRIMARY KEY, BatchNumber varchar(50), BatchState integer NOT NULL DEFAULT 0,
+  DivisionNumber integer, DueDate timestamp, BookingDate timestamp, OutputType integer, BankAccountID integer, OutputContent bytea,
+  OutputFileName varchar(255), OutputReportData text);
+CREATE TABLE IF NOT EXISTS tdPaymentDebtBatchPos (PosID integer PRIMARY KEY);
+ALTER TABLE tdPaymentDebtBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS CustomerBankID integer,
+  ADD COLUMN IF NOT EXISTS PaymentDesc varchar(255), ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS PaymentAmount numeric(19,4),
+  ADD COLUMN IF NOT EXISTS SumPosID integer, ADD COLUMN IF NOT EXISTS ProcessFlag integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ErrorText text;
 -- 057: the SEPA file of a payment batch is written by SEPAPayment, a before-handler of the
 -- payment proposal's batch processing (056 PaymentProposalProcess raises it).
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
@@ -1109,6 +1124,7 @@ CREATE TABLE IF NOT EXISTS tdMailRuleConditions (MailRuleID integer, MailConditi
 CREATE TABLE IF NOT EXISTS tdMailRuleConditionProperties (MailRuleID integer, MailConditionName varchar(100), ConditionName varchar(100), ConditionProp varchar(1000));
 CREATE TABLE IF NOT EXISTS tdMailRuleActions (MailRuleID integer, MailActionName varchar(100), UseAction smallint NOT NULL DEFAULT -1);
 CREATE TABLE IF NOT EXISTS tdMailRuleActionProperties (MailRuleID integer, MailActionName varchar(100), ActionName varchar(100), ActionProp varchar(1000));
+CREATE TABLE IF NOT EXISTS tdMailRuleAutoAnswerLog (MailRuleID integer, SendDate timestamp, EMail varchar(1000));
 CREATE TABLE IF NOT EXISTS tsMailRuleConditions (MailRuleConditionName varchar(100) PRIMARY KEY, BusinessTask varchar(255), BusinessTaskFullName varchar(255));
 CREATE TABLE IF NOT EXISTS tsMailRuleActions (MailRuleActionName varchar(100) PRIMARY KEY, BusinessTask varchar(255), BusinessTaskFullName varchar(255));
 INSERT INTO tsMailRuleConditions VALUES
@@ -1377,7 +1393,7 @@ CREATE TABLE IF NOT EXISTS tdLeadSources (SourceID integer PRIMARY KEY, SourceDe
 CREATE TABLE IF NOT EXISTS tdLeadStates (StateID integer PRIMARY KEY, StateDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdCompetitors (CompetitorID integer PRIMARY KEY, AddressID integer);
 CREATE TABLE IF NOT EXISTS tdLeadCompetitors (LeadID integer, CompetitorID integer);
-CREATE TABLE IF NOT EXISTS tdRepresentatives (RepresentativeID integer PRIMARY KEY, AddressID integer);
+CREATE TABLE IF NOT EXISTS tdRepresentatives (RepresentativeID integer PRIMARY KEY, AddressID integer, InActive smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPartners (PartnerID integer PRIMARY KEY, AddressID integer);
 CREATE TABLE IF NOT EXISTS tdLeadTransfers (LeadID integer, PartnerID integer, TransferDate timestamp, TransferState integer);
 CREATE TABLE IF NOT EXISTS tdSalesOpportunities (OpportunityID integer PRIMARY KEY, OpportunityDesc varchar(255));
@@ -1471,7 +1487,8 @@ CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY,
 CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdCollectiveInvoiceTypes (InvoiceName varchar(50) PRIMARY KEY, InvoiceDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdBankData (BankDataID integer PRIMARY KEY, CustomerID integer, BankIBAN varchar(34), BankBIC varchar(11),
-  SEPAMandat varchar(50), SEPADate timestamp);
+  SEPAMandat varchar(50), SEPADate timestamp, BankAccountOwner varchar(100), SEPASequenceType integer NOT NULL DEFAULT 0,
+  SEPAAdviceType integer, ChangeDate timestamp, CreationDate timestamp);
 CREATE TABLE IF NOT EXISTS tdAttributes (AttributeName varchar(100) PRIMARY KEY, AttributeDesc varchar(255), AttributeType integer NOT NULL DEFAULT 0,
   FieldEntity integer NOT NULL DEFAULT 0, FieldEntityDescType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdAttributeTargets (AttributeName varchar(100), AttributeEntity integer);
@@ -1731,6 +1748,43 @@ ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS SessionID integer, ADD 
   ADD COLUMN IF NOT EXISTS DocumentNumber varchar(50);
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostAccounting smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS DefaultCostCenterID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DefaultCostObjectiveID integer NOT NULL DEFAULT 0;
+-- 058 periodic bookings: the templates (IntervalType 0 monthly, 1 every two months, 2 quarterly, 3 half-yearly,
+-- 4 yearly, from StartPeriod to EndPeriod), their splits and cost allocations (SessionPosID: the template's
+-- PosID), and the journal of the positions made from them, one per template and period.
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingPos (PosID integer PRIMARY KEY, PeriodicBookingDesc varchar(50), PeriodicBookingGroup varchar(50),
+  DivisionNr integer, UserName varchar(50), InActive smallint NOT NULL DEFAULT 0, StartPeriod integer, EndPeriod integer,
+  IntervalType integer NOT NULL DEFAULT 0, DocumentNumber varchar(50), TemplateID integer NOT NULL DEFAULT 0,
+  DebitAccountType integer NOT NULL DEFAULT 0, DebitAccount integer NOT NULL DEFAULT 0, CreditAccountType integer NOT NULL DEFAULT 0,
+  CreditAccount integer NOT NULL DEFAULT 0, BookingAmount numeric(19,4) NOT NULL DEFAULT 0, BookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  BookingDirection integer NOT NULL DEFAULT 0, BookingDate timestamp, CurrUnit varchar(10), BookingText varchar(255), BookingMemo text,
+  TaxType integer NOT NULL DEFAULT 0, TaxDirection integer NOT NULL DEFAULT 0, TaxKey integer, TaxAmount numeric(19,4) NOT NULL DEFAULT 0,
+  OpenItemType integer NOT NULL DEFAULT 0, OpenItemNumber varchar(50), PaymentCondition integer NOT NULL DEFAULT 0,
+  BookingSplitNet integer NOT NULL DEFAULT 0, BalanceCarry integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosSplit (SplitPosID integer PRIMARY KEY, SessionPosID integer, AccountType integer, Account integer,
+  BookingAmount numeric(19,4) NOT NULL DEFAULT 0, BookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, BookingText varchar(255));
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosCostAcc (PosID integer PRIMARY KEY, SessionPosID integer, CostCenterID integer NOT NULL DEFAULT 0,
+  CostObjectiveID integer NOT NULL DEFAULT 0, ProjectID integer NOT NULL DEFAULT 0, Amount numeric(19,4) NOT NULL DEFAULT 0, Percentage numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingJournal (PosID integer, SessionPosID integer, Period integer, PosIndex integer, PRIMARY KEY (PosID, Period));
+-- 058 GDPdU export: the tables of an export group (period, division and filter columns), their columns,
+-- the relations between columns, and the archives made (the zip in ExportFile).
+CREATE TABLE IF NOT EXISTS tdGDPdUExportTable (GDPdUExportTableID integer PRIMARY KEY, GDPdUExportGroupID integer, Enabled smallint NOT NULL DEFAULT 1,
+  ExportName varchar(100), ExportDesc varchar(255), DBTableName varchar(100), DBTableIndexColumn varchar(100), ExportFileName varchar(100),
+  PeriodColumn varchar(100), DivisionColumn varchar(100), SQLFilter text);
+CREATE TABLE IF NOT EXISTS tdGDPdUExportColumn (GDPdUExportColumnID integer PRIMARY KEY, GDPdUExportTableID integer, Enabled smallint NOT NULL DEFAULT 1,
+  Name varchar(100), NameExport varchar(100), Description varchar(255));
+CREATE TABLE IF NOT EXISTS tdGDPdUExportTableRelation (GDPdUExportColumnID_From integer, GDPdUExportColumnID_To integer,
+  PRIMARY KEY (GDPdUExportColumnID_From, GDPdUExportColumnID_To));
+CREATE TABLE IF NOT EXISTS tdGDPdUExport (GDPdUExportID integer PRIMARY KEY, Name varchar(100), Version varchar(50), DivisionNr integer,
+  PeriodFrom varchar(20), PeriodTo varchar(20), ExportFileName varchar(255), ExportFileSize integer, ExportFile bytea, CreationUser varchar(50));
+-- 058 Elster: the VAT return lists (a month or a quarter of a year) with their amounts per return position, the
+-- positions' ELSTER field names, and the log of the authority's replies to a list.
+CREATE TABLE IF NOT EXISTS tdVATDeclarationPos (PosNr integer PRIMARY KEY, Elster varchar(20), ElsterDecimals integer NOT NULL DEFAULT 0,
+  IsTaxPos smallint NOT NULL DEFAULT 0, ElsterVSt smallint NOT NULL DEFAULT 0, OnlyInfo smallint NOT NULL DEFAULT 0, VATShowOnly smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdVATDeclarationList (ListID integer PRIMARY KEY, ListYear integer, ListMonth integer NOT NULL DEFAULT 0,
+  ListQuarter integer NOT NULL DEFAULT 0, ElsterLog text);
+CREATE TABLE IF NOT EXISTS tdVATDeclarationListPos (ListID integer, VATPosNr integer, Amount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ListID, VATPosNr));
+CREATE TABLE IF NOT EXISTS tdElsterLog (LogID integer PRIMARY KEY, VATListID integer, UserName varchar(50), LogDate timestamp, ErrorCode varchar(20),
+  ErrorCode2 varchar(20), Ticket varchar(100), LogText text, ErrorText text);
 
 -- ---------------------------------------------------------------------------------------------
 -- Report lists, part 2 (issue 8): the report classes of 127-131, 133, 134, 136, 138, 139 by their
@@ -3924,6 +3978,9 @@ INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName
 -- 118 BusinessTasks.PrintServices: what the print-form export/import reads and writes of a form
 -- and of a section's cells.
 ALTER TABLE tdPrintForms ADD COLUMN IF NOT EXISTS DesignType integer NOT NULL DEFAULT 0;
+-- The forms an order prints with (gsGetFormsToPrint): the order's customer group, the customer's own form.
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS CustomerGroup varchar(50);
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS PrintVariants integer NOT NULL DEFAULT 0;
 -- Print batches (tsPrintBatches), their positions (tsPrintBatch: the record, its form in Parameter)
 -- and the batch types naming the IBatchPrintState class run once a batch is printed.
 CREATE TABLE IF NOT EXISTS tsPrintBatchTypes (BatchTypeID integer PRIMARY KEY, BatchTypeDesc varchar(100), BatchCommitPage varchar(255),
