@@ -86,7 +86,8 @@ CREATE TABLE tsErrorLog (
   CallStack    text
 );
 
-CREATE TABLE tsTempGeneral (UserInitials varchar(50), TempType varchar(50), MainID integer);
+CREATE TABLE tsTempGeneral (UserInitials varchar(50), TempType varchar(50), MainID integer, ID1 integer, ID2 integer, Date1 timestamp,
+  Desc1 varchar(255), Desc2 varchar(255), Desc3 varchar(255));
 
 CREATE TABLE tsClientLogoffEvents (
   EventIndex           integer PRIMARY KEY,
@@ -343,7 +344,14 @@ CREATE TABLE tdWarehouses (
   WarehouseDesc  varchar(100),
   WarehouseGroup varchar(100),
   ParentID       integer NOT NULL DEFAULT 0,
-  MainParentID   integer
+  MainParentID   integer,
+  ShortDesc      varchar(50),
+  DimensionID    integer NOT NULL DEFAULT 0,
+  DimensionNumber integer NOT NULL DEFAULT 0,
+  WarehouseDeviceType integer NOT NULL DEFAULT 0,
+  TemplateID     integer NOT NULL DEFAULT 0,
+  CreationDate   timestamp,
+  CreationUser   varchar(50)
 );
 CREATE TABLE tdWarehouseGroups (WarehouseGroupName varchar(100) PRIMARY KEY, WarehouseGroupTree varchar(255));
 CREATE TABLE tdWarehouseDivisions (WarehouseID integer, DivisionID integer, PRIMARY KEY (WarehouseID, DivisionID));
@@ -353,7 +361,8 @@ CREATE TABLE tdProducts (
   ProductNumber  varchar(100),
   ProductGroup   varchar(100),
   MainSupplier   integer NOT NULL DEFAULT 0,
-  ManufacturerID integer NOT NULL DEFAULT 0
+  ManufacturerID integer NOT NULL DEFAULT 0,
+  ProductionUnit varchar(50)
 );
 CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255));
 
@@ -603,9 +612,9 @@ CREATE TABLE tdWebShopProductInvalidDirectName (
   DeletedProductMatchcode varchar(100)
 );
 
-INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType) VALUES
-  ('Addresses', 1000, 'tdAddresses', 'AddressID', 1), ('Customers', 1100, 'tdCustomers', 'CustomerID', 1),
-  ('Products', 2000, 'tdProducts', 'ProductID', 1)
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, UniqueField) VALUES
+  ('Addresses', 1000, 'tdAddresses', 'AddressID', 1, NULL), ('Customers', 1100, 'tdCustomers', 'CustomerID', 1, NULL),
+  ('Products', 2000, 'tdProducts', 'ProductID', 1, 'ProductNumber')
 ON CONFLICT (EntityName) DO NOTHING;
 INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DescriptionField) VALUES
   ('ProductGroups', 2100, 'tdProductGroups', 'ProductGroupName', 0, 'ProductGroupName')
@@ -627,7 +636,7 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
 -- dimensions, its variants and the dimension values of each variant
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE tdDimensionTypes (DimensionTypeID integer PRIMARY KEY, DimensionTypeDesc varchar(100), IsCharge smallint NOT NULL DEFAULT 0, IsSerialNumber smallint NOT NULL DEFAULT 0);
-CREATE TABLE tdDimensions (DimensionID integer PRIMARY KEY, DimensionName varchar(100), DimensionType integer NOT NULL DEFAULT 0, Mandetory smallint NOT NULL DEFAULT -1, OrderIndex integer NOT NULL DEFAULT 0);
+CREATE TABLE tdDimensions (DimensionID integer PRIMARY KEY, DimensionName varchar(100), DimensionDesc varchar(255), DimensionType integer NOT NULL DEFAULT 0, Mandetory smallint NOT NULL DEFAULT -1, OrderIndex integer NOT NULL DEFAULT 0);
 CREATE TABLE tdDimensionValues (ValueID integer PRIMARY KEY, DimensionID integer, ValueDesc varchar(255), OrderIndex integer NOT NULL DEFAULT 0);
 CREATE TABLE tdCharges (ChargeID integer PRIMARY KEY, ChargeNumber varchar(100), ProductID integer);
 CREATE TABLE tdProductDimensions (
@@ -929,6 +938,112 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosAlternativeTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(100), DefaultType smallint NOT NULL DEFAULT 0);
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('SalesAlternativePosTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.SalesAlternativePosTypes');
+-- The other save plug-ins of 021, 094-101 (issue 27), each on the page of its dialog. A plug-in
+-- that works on the record the page saved (sNewRecordID) follows the General save of its table.
+-- 095: whether a country's VAT ids are checked for their format (no row: checked).
+CREATE TABLE IF NOT EXISTS tdTaxEUCountries (CountryID varchar(10) PRIMARY KEY);
+ALTER TABLE tdTaxEUCountries ADD COLUMN IF NOT EXISTS CheckFormatVAT smallint NOT NULL DEFAULT -1;
+-- An entity's inactive flag, which a role's change of InActive carries to its address.
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS DBInActiveField varchar(100);
+-- The role rows the address dialogs write, with who created and changed them.
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
+  ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS EUVATCheckID varchar(100);
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierGroup varchar(50), ADD COLUMN IF NOT EXISTS CreationDate timestamp,
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+-- 095: an address dialog saves the address (ForeignAddress, whose edit name says the role) and
+-- hands its ID on (sNewParentID) to the save of the role's own row.
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES
+  ('BaseAddresses', 'Adressen', 'Addresses', -1), ('BaseCustomers', 'Kunden', 'Customers', -1), ('BaseSuppliers', 'Lieferanten', 'Suppliers', -1),
+  ('BaseProspects', 'Interessenten', 'Prospects', -1), ('BaseRepresentatives', 'Vertreter', 'Representatives', -1),
+  ('BaseEmployees', 'Mitarbeiter', 'Employees', -1), ('BaseCompetitors', 'Wettbewerber', 'Competitors', -1), ('BasePartners', 'Partner', 'Partners', -1),
+  ('BaseContacts', 'Ansprechpartner', 'Contacts', -1), ('Products', 'Artikel', 'Products', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('BaseAddresses', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseCustomers', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseCustomers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.CustomersMain'),
+  ('BaseCustomers', 1, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopCustomers'),
+  ('BaseSuppliers', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseSuppliers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.SuppliersMain'),
+  ('BaseProspects', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseProspects', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Prospects'),
+  ('BaseRepresentatives', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseRepresentatives', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Representatives'),
+  ('BaseEmployees', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseEmployees', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Employees'),
+  ('BaseCompetitors', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseCompetitors', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.CompetitorsMain'),
+  ('BasePartners', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BasePartners', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Partners'),
+  ('BaseContacts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+-- 100: the product dialog (page 0 the product, its prices and discounts; 1 valuation; 2 variants;
+-- 3 the web shop's data and documents).
+  ('Products', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductMain'),
+  ('Products', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductValuation'),
+  ('Products', 2, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductVariants'),
+  ('Products', 3, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopProducts'),
+  ('Products', 3, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopDocuments'),
+-- 021, 094, 096-099, 101: plug-ins that save their own table or check before the save.
+  ('ResourcePlannings', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Resources', 'dorrador.BusinessTasks.Base.Updates.Resources.Plannings'),
+  ('CostObjectiveAllocations', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.CostObjectiveAllocations'),
+  ('BankImportTemplates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImportTemplates'),
+  ('LiquiditySchemas', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.Liquidity'),
+  ('AssetAccrualVariants', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetAccrualVariants_RangeValidation'),
+  ('AssetAccrualVariants', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetAccrualVariants_TypeIntervalValidation'),
+  ('AssetBookingTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetBookingTypes_SystemTypeValidation'),
+  ('Documents', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Documents'),
+  ('ReminderLevels', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.ReminderLevels'),
+  ('SCShops', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SCShops'),
+  ('PublicAppointmentProposals', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.PublicAppointmentProposals'),
+  ('UserLanguages', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.UserLanguage'),
+  ('SalesContacts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.SalesContacts'),
+  ('TargetGroups', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.TargetGroups'),
+  ('BasePurchaseOrderStates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.OrderStates'),
+  ('BaseSalesOrderStates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.OrderStates'),
+  ('PosTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PosTexts'),
+  ('ThresholdPriceLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.ThresholdPriceLists'),
+  ('SalesOrderContracts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.LinkedContract'),
+  ('ProductGroups', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.ProductGroups')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('ImpersonalAccounts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImpersonalAccountsUpdate', NULL, NULL, NULL, 0, 0),
+  ('ImpersonalAccounts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'accounting/impersonalaccounts/table.xml', 'tdImpersonalAccounts', 'AccountID', 1, 1),
+  ('ImpersonalAccounts', 0, 3, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImpersonalAccountsUpdate2', NULL, NULL, NULL, 0, 0),
+  ('DataViewTables', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'system/dataviews/table.xml', 'tsDataViewTables', 'DataViewName', 0, 0),
+  ('DataViewTables', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.DataViewTables', NULL, NULL, NULL, 0, 0),
+  ('Dimensions', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'stock/dimensions/table.xml', 'tdDimensions', 'DimensionID', 1, 1),
+  ('Dimensions', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Dimensions', NULL, NULL, NULL, 0, 0),
+  ('KnowledgeBase', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/knowledgebase/table.xml', 'tdKnowledgeBase', 'KnowledgeBaseID', 1, 1),
+  ('KnowledgeBase', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.KnowledgeBaseEntry', NULL, NULL, NULL, 0, 0),
+  ('MailFolders', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'mail/folders/table.xml', 'tdMailFolders', 'MailFolderID', 1, 1),
+  ('MailFolders', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.MailFolder', NULL, NULL, NULL, 0, 0),
+  ('OrderTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/ordertexts/table.xml', 'tdOrderTexts', 'TextID', 1, 1),
+  ('OrderTexts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.OrderTexts', NULL, NULL, NULL, 0, 0),
+  ('SCProductProfiles', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'shopconnector/productprofiles/table.xml', 'tdSCProductProfiles', 'ProductProfileID', 1, 1),
+  ('SCProductProfiles', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SCProductProfiles', NULL, NULL, NULL, 0, 0),
+  ('WPProductCatalogs', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'webportal/productcatalogs/table.xml', 'tdProductCatalogs', 'CatalogID', 1, 1),
+  ('WPProductCatalogs', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WPProductCatalogs', NULL, NULL, NULL, 0, 0),
+  ('WPTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'webportal/texts/table.xml', 'tdWPTexts', 'TextID', 1, 1),
+  ('WPTexts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WPTexts', NULL, NULL, NULL, 0, 0),
+  ('Warehouses', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'stock/warehouses/table.xml', 'tdWarehouses', 'WarehouseID', 1, 1),
+  ('Warehouses', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Warehouses', NULL, NULL, NULL, 0, 0),
+  ('Divisions', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.ChangeLog', NULL, 'tdDivisions', NULL, 0, 0),
+  ('Divisions', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/divisions/table.xml', 'tdDivisions', 'DivisionID', 1, 0),
+  ('Divisions', 0, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.Divisions', NULL, NULL, NULL, 0, 0),
+  ('MailTemplates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/mailtemplates/table.xml', 'tdMailTemplates', 'MailTemplateID', 1, 1),
+  ('MailTemplates', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.MailTemplates', NULL, NULL, NULL, 0, 0),
+  ('DeliveryExports', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/deliveryexports/table.xml', 'tdDeliveryExports', 'FormatName', 0, 0),
+  ('DeliveryExports', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DeliveryExports', NULL, NULL, NULL, 0, 0),
+  ('DiscountLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/discountlists/table.xml', 'tdDiscountLists', 'DiscountListID', 1, 1),
+  ('DiscountLists', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DiscountLists', NULL, NULL, NULL, 0, 0),
+  ('PriceLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/pricelists/table.xml', 'tdPriceLists', 'PriceListID', 1, 1),
+  ('PriceLists', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceLists', NULL, NULL, NULL, 0, 0),
+  ('DiscountMatrixMain', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/discountmatrix/table.xml', 'tdDiscountMatrixMain', 'MainMatrixID', 1, 1),
+  ('DiscountMatrixMain', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DiscountMatrixMain', NULL, NULL, NULL, 0, 0),
+  ('PriceGroupsCustomers', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/pricegroupscustomers/table.xml', 'tdPriceGroupsCustomers', 'PriceGroupName', 0, 0),
+  ('PriceGroupsCustomers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceGroupsCustomers', NULL, NULL, NULL, 0, 0),
+  ('PriceGroupsProducts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/pricegroupsproducts/table.xml', 'tdPriceGroupsProducts', 'PriceGroupName', 0, 0),
+  ('PriceGroupsProducts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceGroupsProducts', NULL, NULL, NULL, 0, 0)
+ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 077 FrontendSystem.AspTools, 078 FrontendApp.AspUserCombo: the list views' saved settings,
@@ -1366,6 +1481,19 @@ CREATE TABLE IF NOT EXISTS tdAttributes (AttributeName varchar(100) PRIMARY KEY,
   FieldEntity integer NOT NULL DEFAULT 0, FieldEntityDescType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdAttributeTargets (AttributeName varchar(100), AttributeEntity integer);
 CREATE TABLE IF NOT EXISTS tdAttributeValues (EntityID integer, RecordID integer, PRIMARY KEY (EntityID, RecordID));
+-- 088 BusinessTasks.Base.Attributes: the list values of an attribute, its delete lock, the values
+-- of the older layout that the workplace start (UpdateAttributes, once: general property
+-- UpdateAttributes 2 marks it done) moves into tdAttributeValues; an attribute's delete
+-- (DeleteAttribute, before the EntityDelete of Attributes) drops its column.
+CREATE TABLE IF NOT EXISTS tdAttributesLists (AttributeName varchar(100), ListValue varchar(255));
+ALTER TABLE tdAttributes ADD COLUMN IF NOT EXISTS DeleteLock smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdAttributeValuesOld (EntityID integer, RecordID integer, AttributeName varchar(100), AttributeValue varchar(255),
+  UpdateState integer NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('Workplace', 'WorkplaceStart', 1, 88, 3, 'dorrador.BusinessTasks.Base.Attributes', 'dorrador.BusinessTasks.Base.Attributes.UpdateAttributes'),
+  ('EntityDelete', 'Attributes', 1, 1, 3, 'dorrador.BusinessTasks.Base.Attributes', 'dorrador.BusinessTasks.Base.Attributes.DeleteAttribute');
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType) VALUES ('Attributes', 8800, 'tdAttributes', 'AttributeName', 0)
+ON CONFLICT (EntityName) DO NOTHING;
 CREATE TABLE IF NOT EXISTS tsReportingSettings (SettingID integer PRIMARY KEY, ReportingSettingName varchar(255), UserName varchar(50));
 CREATE TABLE IF NOT EXISTS tsReportingSettingCols (SettingID integer, ColDesc varchar(255), ShowCol smallint NOT NULL DEFAULT 0);
 INSERT INTO tdCustomerGroups VALUES ('Handel', '01'), ('Fachhandel', '0101'), ('Industrie', '02') ON CONFLICT DO NOTHING;
@@ -1502,6 +1630,13 @@ ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD 
 -- 074 FrontendApp.ASPStockInfo: a product's own warehouse and the stock flag of its type.
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Warehouse integer NOT NULL DEFAULT 0;
 INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock) VALUES (0, 'Lagerartikel', -1);
+-- 074: the levels of a warehouse structure (DimensionID 1..10: name and short name of a level).
+CREATE TABLE IF NOT EXISTS tdWarehouseDimensions (WarehouseID integer, DimensionID integer, DimensionDesc varchar(100), DimensionShortDesc varchar(50),
+  PRIMARY KEY (WarehouseID, DimensionID));
+-- 151: a warehouse is deleted after its EntityDelete (DeleteWarehouse, with its locations below it).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('EntityDelete', 'Warehouses', 2, 1, 3, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Stock.StockMain.DeleteWarehouse'),
+  ('EntityDelete', 'MainWarehouses', 2, 1, 3, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Stock.StockMain.DeleteWarehouse');
 -- 155: the days of journal a valuation averages over (0: all), and the recalculation of the
 -- products' valuations, a server process.
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Stock_ValuationDays', '0');
@@ -1904,6 +2039,19 @@ CREATE OR REPLACE FUNCTION spwfStatSalesReorg(lStartPeriod integer) RETURNS void
 $$;
 INSERT INTO tdStatSalesDetail (StatID, SalesPeriod, CustomerID, CustomerGroup, Turnover) VALUES
   (1601, 2023012, 12211, 'Alt', 100), (1602, 2024001, 12211, 'Alt', 200), (1603, 2024002, 12211, 'Alt', 300) ON CONFLICT DO NOTHING;
+-- 016: purchase statistics details likewise; spwfStatPurchaseReorg rebuilds the supplier-group totals.
+CREATE TABLE IF NOT EXISTS tdStatPurchaseDetail (StatID integer PRIMARY KEY, PurchasePeriod integer, SupplierID integer NOT NULL DEFAULT 0,
+  ProductID integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0, SupplierGroup varchar(50), ProductGroup varchar(50),
+  RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatPurchaseSupplierGroups (SupplierGroup varchar(50), PurchasePeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierGroup varchar(50);
+CREATE OR REPLACE FUNCTION spwfStatPurchaseReorg(lStartPeriod integer) RETURNS void LANGUAGE sql AS $$
+  DELETE FROM tdStatPurchaseSupplierGroups WHERE PurchasePeriod >= lStartPeriod;
+  INSERT INTO tdStatPurchaseSupplierGroups (SupplierGroup, PurchasePeriod, DivisionNr, Turnover, Quantity)
+    SELECT SupplierGroup, PurchasePeriod, DivisionNr, SUM(Turnover), SUM(Quantity) FROM tdStatPurchaseDetail WHERE PurchasePeriod >= lStartPeriod
+    GROUP BY SupplierGroup, PurchasePeriod, DivisionNr;
+$$;
 -- 090: monthly sales budgets per customer and the sales statistics of the year before.
 CREATE TABLE IF NOT EXISTS tdBudgetSalesCustomers (CustomerID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
@@ -2344,7 +2492,8 @@ CREATE TABLE IF NOT EXISTS tdInventoryPos (PosID integer PRIMARY KEY, InventoryI
   PriceClose numeric(19,4) NOT NULL DEFAULT 0, PriceOpen numeric(19,4) NOT NULL DEFAULT 0, Locked smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdInventoryPosVariant (PosID integer, PosVariantID integer, VariantID integer NOT NULL DEFAULT 0, BalanceCount numeric(19,4),
   BalanceSystem numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdInventoryPosSerialNumbers (PosID integer, PosVariantID integer, IdentGroup integer, BalanceCount numeric(19,4));
+CREATE TABLE IF NOT EXISTS tdInventoryPosSerialNumbers (PosID integer, PosVariantID integer, IdentGroup integer, BalanceCount numeric(19,4),
+  BalanceSystem numeric(19,4));
 ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS Unit integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DeleteUnUsed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsClosed smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CloseUser varchar(50), ADD COLUMN IF NOT EXISTS CloseDate timestamp;
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS StockWithDrawalType integer NOT NULL DEFAULT 0;

@@ -1,0 +1,98 @@
+using static TestSession;
+using System.IO;
+using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
+using dorrador.Sys.Data;
+using dorrador.Sys.Main;
+using dorrador.Sys.Tools;
+using Xunit;
+
+// 095 BusinessTasks.Base.Updates.Addresses: the address dialogs, run through their
+// tsBaseEditUpdates rows: ForeignAddress saves the address and hands its ID to the save of the
+// role's own row (customer, supplier ...), which checks the VAT id and the unique number.
+public class AddressSavesTests
+{
+    static string gsAppPath()
+    {
+        string sPath = Path.Combine(Path.GetTempPath(), "AddressSavesTests");
+        string sDir = Path.Combine(sPath, "ie50", "base", "addresses");
+        Directory.CreateDirectory(sDir);
+        File.WriteAllText(Path.Combine(sDir, "tableaddresses.xml"), "<Table><Name1><DBTYPE>0</DBTYPE><REQUIRED>1</REQUIRED></Name1>" +
+            "<City><DBTYPE>0</DBTYPE></City><Country><DBTYPE>0</DBTYPE></Country><EMail><DBTYPE>0</DBTYPE></EMail></Table>");
+        File.WriteAllText(Path.Combine(sDir, "tablecustomers.xml"), "<Table><CustomerNumber><DBTYPE>0</DBTYPE></CustomerNumber>" +
+            "<CustomerGroup><DBTYPE>0</DBTYPE></CustomerGroup><EUVATNumber><DBTYPE>0</DBTYPE></EUVATNumber><TaxEUCountry><DBTYPE>0</DBTYPE></TaxEUCountry></Table>");
+        File.WriteAllText(Path.Combine(sDir, "tablesuppliers.xml"), "<Table><SupplierNumber><DBTYPE>0</DBTYPE></SupplierNumber>" +
+            "<SupplierGroup><DBTYPE>0</DBTYPE></SupplierGroup></Table>");
+        return sPath;
+    }
+
+    static BaseUpdateInfo goSave(string sEdit, string sRecordID, string sOrig, string sValues)
+    {
+        return new BaseUpdateInfo { sEditName = sEdit, sAppPath = gsAppPath(), sRecordID = sRecordID, sXmlOrigValues = sOrig,
+            sXmlNewValues = "<DlgParams>" + sValues + "</DlgParams>" };
+    }
+
+    [Fact]
+    public void CustomerDialogSavesAddressAndCustomerAndChecksTheVATId()
+    {
+        var oClientInfo = goSession();
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "BaseCustomers_AutoCustomerNumber", 0);
+        DataMethods2.glDBDelete(oClientInfo, "tdCustomers", "CustomerNumber LIKE 'K27-%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "Name1 LIKE 'Kunde 27%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdTaxEUCountries", "CountryID IN ('DE','AT')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTaxEUCountries (CountryID, CheckFormatVAT) VALUES ('DE', -1), ('AT', 0)");
+
+        var oFirst = goSave("BaseCustomers", "", "", "<txtName1>Kunde 27 A</txtName1><txtCity>Köln</txtCity><txtCustomerNumber>K27-1</txtCustomerNumber>" +
+            "<txtEUVATNumber>DE 123 456 789</txtEUVATNumber><cboTaxEUCountry>DE</cboTaxEUCountry>");
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oFirst), oClientInfo.oErrors.sErrText());
+        int lAddressID = DataTypeFunctions.glCInt(oFirst.sNewParentID);
+        Assert.Equal(lAddressID, DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + oFirst.sNewRecordID, 0));
+        Assert.Equal("Kunde 27 A", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdAddresses", "AddressID=" + lAddressID));
+        Assert.Equal("K27-1", DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + oFirst.sNewRecordID));
+
+        // Austria's ids are not checked for their layout.
+        var oSecond = goSave("BaseCustomers", "", "", "<txtName1>Kunde 27 B</txtName1><txtCustomerNumber>K27-2</txtCustomerNumber>" +
+            "<txtEUVATNumber>ATX</txtEUVATNumber><cboTaxEUCountry>AT</cboTaxEUCountry>");
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oSecond), oClientInfo.oErrors.sErrText());
+        Assert.NotEqual(oFirst.sNewRecordID, oSecond.sNewRecordID);
+
+        // The edit of the first: its address changes, its customer row keeps its number.
+        var oEdit = goSave("BaseCustomers", oFirst.sNewRecordID, "<DlgParams><txtName1>Kunde 27 A</txtName1><txtCity>Köln</txtCity></DlgParams>",
+            "<txtName1>Kunde 27 A</txtName1><txtCity>Bonn</txtCity><txtCustomerNumber>K27-1</txtCustomerNumber>");
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oEdit), oClientInfo.oErrors.sErrText());
+        Assert.Equal("Bonn", DataMethods.gsGetDBValue(oClientInfo, "City", "tdAddresses", "AddressID=" + lAddressID));
+
+        oClientInfo.oErrors.bClear();
+        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("BaseCustomers", "", "", "<txtName1>Kunde 27 C</txtName1>" +
+            "<txtCustomerNumber>K27-3</txtCustomerNumber><txtEUVATNumber>DE12</txtEUVATNumber><cboTaxEUCountry>DE</cboTaxEUCountry>")));
+        Assert.Contains("EU USt.ID", oClientInfo.oErrors.sErrText());
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "CustomerNumber='K27-3'"));
+
+        oClientInfo.oErrors.bClear();
+        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("BaseCustomers", "", "", "<txtCity>Trier</txtCity><txtCustomerNumber>K27-4</txtCustomerNumber>")));
+        Assert.Contains("Missing;Name1", oClientInfo.oErrors.sErrText());
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "CustomerNumber='K27-4'"));
+    }
+
+    [Fact]
+    public void SupplierDialogSavesAddressAndSupplierAndRefusesABadEMail()
+    {
+        var oClientInfo = goSession();
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "BaseAddresses_DontCheckEMail", 0);
+        DataMethods2.glDBDelete(oClientInfo, "tdSuppliers", "SupplierNumber LIKE 'L27-%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "Name1 LIKE 'Lieferant 27%'");
+
+        foreach (string sNo in new[] { "1", "2" })
+        {
+            var oSave = goSave("BaseSuppliers", "", "", "<txtName1>Lieferant 27 " + sNo + "</txtName1><txtEMail>l" + sNo + "@example.org</txtEMail>" +
+                "<txtSupplierNumber>L27-" + sNo + "</txtSupplierNumber><txtSupplierGroup>Teile</txtSupplierGroup>");
+            Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oSave), oClientInfo.oErrors.sErrText());
+            Assert.Equal(oSave.sNewParentID, DataMethods.gsGetDBValue(oClientInfo, "AddressID", "tdSuppliers", "SupplierNumber='L27-" + sNo + "'"));
+        }
+
+        oClientInfo.oErrors.bClear();
+        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("BaseSuppliers", "", "", "<txtName1>Lieferant 27 3</txtName1><txtEMail>kein-at</txtEMail>" +
+            "<txtSupplierNumber>L27-3</txtSupplierNumber>")));
+        Assert.Contains("E-Mail", oClientInfo.oErrors.sErrText());
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "AddressID", "tdAddresses", "Name1='Lieferant 27 3'"));
+    }
+}
