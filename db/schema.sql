@@ -351,7 +351,9 @@ CREATE TABLE tdWarehouses (
   WarehouseDeviceType integer NOT NULL DEFAULT 0,
   TemplateID     integer NOT NULL DEFAULT 0,
   CreationDate   timestamp,
-  CreationUser   varchar(50)
+  CreationUser   varchar(50),
+  ChangeDate     timestamp,
+  ChangeUser     varchar(50)
 );
 CREATE TABLE tdWarehouseGroups (WarehouseGroupName varchar(100) PRIMARY KEY, WarehouseGroupTree varchar(255));
 CREATE TABLE tdWarehouseDivisions (WarehouseID integer, DivisionID integer, PRIMARY KEY (WarehouseID, DivisionID));
@@ -1631,9 +1633,12 @@ ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD 
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Warehouse integer NOT NULL DEFAULT 0;
 INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock) VALUES (0, 'Lagerartikel', -1);
 -- 074: the levels of a warehouse structure (DimensionID 1..10: name and short name of a level).
+ALTER TABLE tdWarehouseTypes ADD COLUMN IF NOT EXISTS MovementExclusion varchar(255);
 CREATE TABLE IF NOT EXISTS tdWarehouseDimensions (WarehouseID integer, DimensionID integer, DimensionDesc varchar(100), DimensionShortDesc varchar(50),
   PRIMARY KEY (WarehouseID, DimensionID));
--- 151: a warehouse is deleted after its EntityDelete (DeleteWarehouse, with its locations below it).
+-- 151: a warehouse is deleted with its locations below it after its EntityDelete (DeleteWarehouse),
+-- refused while a product, division, supplier, customer, stock, journal or open inventory names it.
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS DefaultWarehouse integer NOT NULL DEFAULT 0;
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('EntityDelete', 'Warehouses', 2, 1, 3, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Stock.StockMain.DeleteWarehouse'),
   ('EntityDelete', 'MainWarehouses', 2, 1, 3, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Stock.StockMain.DeleteWarehouse');
@@ -2492,6 +2497,8 @@ CREATE TABLE IF NOT EXISTS tdInventoryPos (PosID integer PRIMARY KEY, InventoryI
   PriceClose numeric(19,4) NOT NULL DEFAULT 0, PriceOpen numeric(19,4) NOT NULL DEFAULT 0, Locked smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdInventoryPosVariant (PosID integer, PosVariantID integer, VariantID integer NOT NULL DEFAULT 0, BalanceCount numeric(19,4),
   BalanceSystem numeric(19,4) NOT NULL DEFAULT 0);
+-- 149: the warehouse of an inventory (151's warehouse delete asks for an open one).
+ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS WarehouseID integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdInventoryPosSerialNumbers (PosID integer, PosVariantID integer, IdentGroup integer, BalanceCount numeric(19,4),
   BalanceSystem numeric(19,4));
 ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS Unit integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DeleteUnUsed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsClosed smallint NOT NULL DEFAULT 0,
