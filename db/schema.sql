@@ -942,6 +942,13 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('SalesAlternativePosTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.SalesAlternativePosTypes');
 -- The other save plug-ins of 021, 094-101 (issue 27), each on the page of its dialog. A plug-in
 -- that works on the record the page saved (sNewRecordID) follows the General save of its table.
+-- The descriptions of table columns that messages name (158 Dictionary.gsGetDBFieldDescription).
+CREATE TABLE IF NOT EXISTS tsDBFieldDescriptions (TableName varchar(100), FieldName varchar(100), FieldDesc varchar(255), PRIMARY KEY (TableName, FieldName));
+INSERT INTO tsDBFieldDescriptions (TableName, FieldName, FieldDesc) VALUES ('tdReminderLevels', 'LevelNumber', 'Mahnstufe') ON CONFLICT DO NOTHING;
+-- 101: purchase order states beside the sales ones (their lock columns and the position texts'
+-- catalog columns where those tables are made).
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderStates (StateID integer PRIMARY KEY, StateDesc varchar(100), DefaultState smallint NOT NULL DEFAULT 0,
+  TransferAccounting smallint NOT NULL DEFAULT 0, TransformLock smallint NOT NULL DEFAULT 0);
 -- 095: whether a country's VAT ids are checked for their format (no row: checked).
 CREATE TABLE IF NOT EXISTS tdTaxEUCountries (CountryID varchar(10) PRIMARY KEY);
 ALTER TABLE tdTaxEUCountries ADD COLUMN IF NOT EXISTS CheckFormatVAT smallint NOT NULL DEFAULT -1;
@@ -2466,6 +2473,10 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderMainPos (MainPositionID integer PRIMARY K
   State1 numeric(19,4) NOT NULL DEFAULT 0, State2 numeric(19,4) NOT NULL DEFAULT 0, State3 numeric(19,4) NOT NULL DEFAULT 0,
   Completed1 smallint NOT NULL DEFAULT 0, Completed2 smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdOrderPosTexts (OrderPosID integer, TextType integer NOT NULL DEFAULT 0, TextContent text);
+-- 101: the position text catalog (PosTexts) and the sales states' transform lock.
+ALTER TABLE tdOrderPosTexts ADD COLUMN IF NOT EXISTS TextID integer, ADD COLUMN IF NOT EXISTS TextDesc varchar(255),
+  ADD COLUMN IF NOT EXISTS TextGroup varchar(100);
+ALTER TABLE tdSalesOrderStates ADD COLUMN IF NOT EXISTS TransformLock smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdSalesOrderPosVariants ADD COLUMN IF NOT EXISTS OrderID integer, ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0;
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS StockSessionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
   ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS ConsignmentWarehouse integer NOT NULL DEFAULT 0;
