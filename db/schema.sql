@@ -942,6 +942,12 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('SalesAlternativePosTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.SalesAlternativePosTypes');
 -- The other save plug-ins of 021, 094-101 (issue 27), each on the page of its dialog. A plug-in
 -- that works on the record the page saved (sNewRecordID) follows the General save of its table.
+-- 098: the languages of users and their internal numbers; the accounts' sub-account and posting
+-- columns that 094's checks read.
+CREATE TABLE IF NOT EXISTS tdUserLanguages (LanguageID varchar(10) PRIMARY KEY, LanguageDesc varchar(100), LanguageInternalID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdImpersonalAccounts (AccountID integer PRIMARY KEY, AccountNumber varchar(20), AccountDesc varchar(100));
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS DirectPosting smallint NOT NULL DEFAULT -1, ADD COLUMN IF NOT EXISTS IsSubAccount smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS MainAccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 0;
 -- The descriptions of table columns that messages name (158 Dictionary.gsGetDBFieldDescription).
 CREATE TABLE IF NOT EXISTS tsDBFieldDescriptions (TableName varchar(100), FieldName varchar(100), FieldDesc varchar(255), PRIMARY KEY (TableName, FieldName));
 INSERT INTO tsDBFieldDescriptions (TableName, FieldName, FieldDesc) VALUES ('tdReminderLevels', 'LevelNumber', 'Mahnstufe') ON CONFLICT DO NOTHING;
@@ -968,8 +974,6 @@ INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords)
   ('BaseContacts', 'Ansprechpartner', 'Contacts', -1), ('Products', 'Artikel', 'Products', -1) ON CONFLICT DO NOTHING;
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('BaseAddresses', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
-  ('BaseCustomers', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
-  ('BaseCustomers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.CustomersMain'),
   ('BaseCustomers', 1, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopCustomers'),
   ('BaseSuppliers', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
   ('BaseSuppliers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.SuppliersMain'),
@@ -991,7 +995,8 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('Products', 2, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductVariants'),
   ('Products', 3, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopProducts'),
   ('Products', 3, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopDocuments'),
--- 021, 094, 096-099, 101: plug-ins that save their own table or check before the save.
+-- 021, 094, 096-099, 101: plug-ins that save their own table or check before the save (below:
+-- a page saved by General, whose rows all name the page's table as General and ChangeLog read it).
   ('ResourcePlannings', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Resources', 'dorrador.BusinessTasks.Base.Updates.Resources.Plannings'),
   ('CostObjectiveAllocations', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.CostObjectiveAllocations'),
   ('BankImportTemplates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImportTemplates'),
@@ -1003,55 +1008,73 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('ReminderLevels', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.ReminderLevels'),
   ('SCShops', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SCShops'),
   ('PublicAppointmentProposals', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.PublicAppointmentProposals'),
-  ('UserLanguages', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.UserLanguage'),
   ('SalesContacts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.SalesContacts'),
   ('TargetGroups', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.TargetGroups'),
   ('BasePurchaseOrderStates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.OrderStates'),
   ('BaseSalesOrderStates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.OrderStates'),
   ('PosTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PosTexts'),
   ('ThresholdPriceLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.ThresholdPriceLists'),
-  ('SalesOrderContracts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.LinkedContract'),
-  ('ProductGroups', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.ProductGroups')
+  ('SalesOrderContracts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.LinkedContract')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES
+  ('ImpersonalAccounts', 'Sachkonten', 'ImpersonalAccounts', -1), ('DataViewTables', 'Datensichten', 'DataViewTables', -1),
+  ('Dimensions', 'Dimensionen', 'Dimensions', -1), ('KnowledgeBase', 'Wissensdatenbank', 'KnowledgeBase', -1),
+  ('MailFolders', 'Postfächer', 'MailFolders', -1), ('OrderTexts', 'Belegtexte', 'OrderTexts', -1),
+  ('SCProductProfiles', 'Artikelprofile', 'SCProductProfiles', -1), ('WPProductCatalogs', 'Artikelkataloge', 'WPProductCatalogs', -1),
+  ('WPTexts', 'Texte', 'WPTexts', -1), ('Warehouses', 'Lager', 'Warehouses', -1), ('Divisions', 'Betriebsstätten', 'Divisions', -1),
+  ('MailTemplates', 'Mailvorlagen', 'MailTemplates', -1), ('DeliveryExports', 'Lieferexporte', 'DeliveryExports', -1),
+  ('DiscountLists', 'Rabattlisten', 'DiscountLists', -1), ('PriceLists', 'Preislisten', 'PriceLists', -1),
+  ('DiscountMatrixMain', 'Rabattmatrizen', 'DiscountMatrixMain', -1), ('PriceGroupsCustomers', 'Kundenpreisgruppen', 'PriceGroupsCustomers', -1),
+  ('PriceGroupsProducts', 'Artikelpreisgruppen', 'PriceGroupsProducts', -1), ('UserLanguages', 'Sprachen', 'UserLanguages', -1)
+ON CONFLICT DO NOTHING;
+-- The customer page ends with the change log of the customer (098 ChangeLog: the fields of the
+-- page's template, for the entity of its tsBaseEdit row).
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate) VALUES
+  ('BaseCustomers', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress', 'base/addresses/tablecustomers.xml'),
+  ('BaseCustomers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.CustomersMain', 'base/addresses/tablecustomers.xml'),
+  ('BaseCustomers', 0, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.ChangeLog', 'base/addresses/tablecustomers.xml')
 ON CONFLICT DO NOTHING;
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
-  ('ImpersonalAccounts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImpersonalAccountsUpdate', NULL, NULL, NULL, 0, 0),
+  ('ImpersonalAccounts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImpersonalAccountsUpdate', 'accounting/impersonalaccounts/table.xml', 'tdImpersonalAccounts', 'AccountID', 1, 1),
   ('ImpersonalAccounts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'accounting/impersonalaccounts/table.xml', 'tdImpersonalAccounts', 'AccountID', 1, 1),
-  ('ImpersonalAccounts', 0, 3, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImpersonalAccountsUpdate2', NULL, NULL, NULL, 0, 0),
+  ('ImpersonalAccounts', 0, 3, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImpersonalAccountsUpdate2', 'accounting/impersonalaccounts/table.xml', 'tdImpersonalAccounts', 'AccountID', 1, 1),
   ('DataViewTables', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'system/dataviews/table.xml', 'tsDataViewTables', 'DataViewName', 0, 0),
-  ('DataViewTables', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.DataViewTables', NULL, NULL, NULL, 0, 0),
+  ('DataViewTables', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.DataViewTables', 'system/dataviews/table.xml', 'tsDataViewTables', 'DataViewName', 0, 0),
   ('Dimensions', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'stock/dimensions/table.xml', 'tdDimensions', 'DimensionID', 1, 1),
-  ('Dimensions', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Dimensions', NULL, NULL, NULL, 0, 0),
+  ('Dimensions', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Dimensions', 'stock/dimensions/table.xml', 'tdDimensions', 'DimensionID', 1, 1),
   ('KnowledgeBase', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/knowledgebase/table.xml', 'tdKnowledgeBase', 'KnowledgeBaseID', 1, 1),
-  ('KnowledgeBase', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.KnowledgeBaseEntry', NULL, NULL, NULL, 0, 0),
+  ('KnowledgeBase', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.KnowledgeBaseEntry', 'crm/knowledgebase/table.xml', 'tdKnowledgeBase', 'KnowledgeBaseID', 1, 1),
   ('MailFolders', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'mail/folders/table.xml', 'tdMailFolders', 'MailFolderID', 1, 1),
-  ('MailFolders', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.MailFolder', NULL, NULL, NULL, 0, 0),
+  ('MailFolders', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.MailFolder', 'mail/folders/table.xml', 'tdMailFolders', 'MailFolderID', 1, 1),
   ('OrderTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/ordertexts/table.xml', 'tdOrderTexts', 'TextID', 1, 1),
-  ('OrderTexts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.OrderTexts', NULL, NULL, NULL, 0, 0),
+  ('OrderTexts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.OrderTexts', 'sales/ordertexts/table.xml', 'tdOrderTexts', 'TextID', 1, 1),
   ('SCProductProfiles', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'shopconnector/productprofiles/table.xml', 'tdSCProductProfiles', 'ProductProfileID', 1, 1),
-  ('SCProductProfiles', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SCProductProfiles', NULL, NULL, NULL, 0, 0),
+  ('SCProductProfiles', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SCProductProfiles', 'shopconnector/productprofiles/table.xml', 'tdSCProductProfiles', 'ProductProfileID', 1, 1),
   ('WPProductCatalogs', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'webportal/productcatalogs/table.xml', 'tdProductCatalogs', 'CatalogID', 1, 1),
-  ('WPProductCatalogs', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WPProductCatalogs', NULL, NULL, NULL, 0, 0),
+  ('WPProductCatalogs', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WPProductCatalogs', 'webportal/productcatalogs/table.xml', 'tdProductCatalogs', 'CatalogID', 1, 1),
   ('WPTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'webportal/texts/table.xml', 'tdWPTexts', 'TextID', 1, 1),
-  ('WPTexts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WPTexts', NULL, NULL, NULL, 0, 0),
+  ('WPTexts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WPTexts', 'webportal/texts/table.xml', 'tdWPTexts', 'TextID', 1, 1),
   ('Warehouses', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'stock/warehouses/table.xml', 'tdWarehouses', 'WarehouseID', 1, 1),
-  ('Warehouses', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Warehouses', NULL, NULL, NULL, 0, 0),
-  ('Divisions', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.ChangeLog', NULL, 'tdDivisions', NULL, 0, 0),
-  ('Divisions', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/divisions/table.xml', 'tdDivisions', 'DivisionID', 1, 0),
-  ('Divisions', 0, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.Divisions', NULL, NULL, NULL, 0, 0),
+  ('Warehouses', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Warehouses', 'stock/warehouses/table.xml', 'tdWarehouses', 'WarehouseID', 1, 1),
+  ('UserLanguages', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/userlanguages/table.xml', 'tdUserLanguages', 'LanguageID', 0, 0),
+  ('UserLanguages', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.UserLanguage', 'base/userlanguages/table.xml', 'tdUserLanguages', 'LanguageID', 0, 0),
+  ('Divisions', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/divisions/table.xml', 'tdDivisions', 'DivisionID', 1, 0),
+  ('Divisions', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.Divisions', 'base/divisions/table.xml', 'tdDivisions', 'DivisionID', 1, 0),
   ('MailTemplates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/mailtemplates/table.xml', 'tdMailTemplates', 'MailTemplateID', 1, 1),
-  ('MailTemplates', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.MailTemplates', NULL, NULL, NULL, 0, 0),
+  ('MailTemplates', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.MailTemplates', 'crm/mailtemplates/table.xml', 'tdMailTemplates', 'MailTemplateID', 1, 1),
   ('DeliveryExports', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/deliveryexports/table.xml', 'tdDeliveryExports', 'FormatName', 0, 0),
-  ('DeliveryExports', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DeliveryExports', NULL, NULL, NULL, 0, 0),
+  ('DeliveryExports', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DeliveryExports', 'sales/deliveryexports/table.xml', 'tdDeliveryExports', 'FormatName', 0, 0),
   ('DiscountLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/discountlists/table.xml', 'tdDiscountLists', 'DiscountListID', 1, 1),
-  ('DiscountLists', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DiscountLists', NULL, NULL, NULL, 0, 0),
+  ('DiscountLists', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DiscountLists', 'sales/discountlists/table.xml', 'tdDiscountLists', 'DiscountListID', 1, 1),
   ('PriceLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/pricelists/table.xml', 'tdPriceLists', 'PriceListID', 1, 1),
-  ('PriceLists', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceLists', NULL, NULL, NULL, 0, 0),
+  ('PriceLists', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceLists', 'sales/pricelists/table.xml', 'tdPriceLists', 'PriceListID', 1, 1),
   ('DiscountMatrixMain', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/discountmatrix/table.xml', 'tdDiscountMatrixMain', 'MainMatrixID', 1, 1),
-  ('DiscountMatrixMain', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DiscountMatrixMain', NULL, NULL, NULL, 0, 0),
+  ('DiscountMatrixMain', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DiscountMatrixMain', 'sales/discountmatrix/table.xml', 'tdDiscountMatrixMain', 'MainMatrixID', 1, 1),
   ('PriceGroupsCustomers', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/pricegroupscustomers/table.xml', 'tdPriceGroupsCustomers', 'PriceGroupName', 0, 0),
-  ('PriceGroupsCustomers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceGroupsCustomers', NULL, NULL, NULL, 0, 0),
+  ('PriceGroupsCustomers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceGroupsCustomers', 'sales/pricegroupscustomers/table.xml', 'tdPriceGroupsCustomers', 'PriceGroupName', 0, 0),
   ('PriceGroupsProducts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/pricegroupsproducts/table.xml', 'tdPriceGroupsProducts', 'PriceGroupName', 0, 0),
-  ('PriceGroupsProducts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceGroupsProducts', NULL, NULL, NULL, 0, 0)
+  ('PriceGroupsProducts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceGroupsProducts', 'sales/pricegroupsproducts/table.xml', 'tdPriceGroupsProducts', 'PriceGroupName', 0, 0),
+  ('ProductGroups', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.ProductGroups', 'base/productgroups/table.xml', 'tdProductGroups', 'ProductGroupName', 0, 0)
 ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------

@@ -95,4 +95,31 @@ public class AddressSavesTests
         Assert.Contains("E-Mail", oClientInfo.oErrors.sErrText());
         Assert.False(DataMethods.gbDBExists(oClientInfo, "AddressID", "tdAddresses", "Name1='Lieferant 27 3'"));
     }
+
+    // 098 ChangeLog, the customer page's last plug-in: a new customer and a change of it are
+    // logged with the fields of the page's template, when the entity's log type asks for values.
+    [Fact]
+    public void CustomerSaveWritesTheChangeLogOfItsFields()
+    {
+        var oClientInfo = goSession();
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "BaseCustomers_AutoCustomerNumber", 0);
+        DataMethods2.glDBDelete(oClientInfo, "tdCustomers", "CustomerNumber LIKE 'K27-L%'");
+        DataMethods2.glDBDelete(oClientInfo, "tsChangeLogTables", "EntityID=1100");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsChangeLogTables (EntityID, LogType) VALUES (1100, 2)");
+
+        var oNew = goSave("BaseCustomers", "", "", "<txtName1>Kunde 27 L</txtName1><txtCustomerNumber>K27-L1</txtCustomerNumber><txtCustomerGroup>Handel</txtCustomerGroup>");
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oNew), oClientInfo.oErrors.sErrText());
+        string sLog = "EntityID=1100 AND RecordID=" + oNew.sNewRecordID;
+        Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "ChangeType", "tsChangeLog", sLog, 9));
+        int lLogID = DataMethods.glGetDBValue(oClientInfo, "LogID", "tsChangeLog", sLog);
+        Assert.Equal("K27-L1", DataMethods.gsGetDBValue(oClientInfo, "ValueNew", "tsChangeLogValues", "LogID=" + lLogID + " AND FieldName='CustomerNumber'"));
+
+        var oEdit = goSave("BaseCustomers", oNew.sNewRecordID, "<DlgParams><txtName1>Kunde 27 L</txtName1><txtCustomerNumber>K27-L1</txtCustomerNumber><txtCustomerGroup>Handel</txtCustomerGroup></DlgParams>",
+            "<txtName1>Kunde 27 L</txtName1><txtCustomerNumber>K27-L1</txtCustomerNumber><txtCustomerGroup>Industrie</txtCustomerGroup>");
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oEdit), oClientInfo.oErrors.sErrText());
+        lLogID = DataMethods.glGetDBValue(oClientInfo, "LogID", "tsChangeLog", sLog + " AND ChangeType=1");
+        Assert.Equal("Handel", DataMethods.gsGetDBValue(oClientInfo, "ValueOld", "tsChangeLogValues", "LogID=" + lLogID + " AND FieldName='CustomerGroup'"));
+        Assert.Equal("Industrie", DataMethods.gsGetDBValue(oClientInfo, "ValueNew", "tsChangeLogValues", "LogID=" + lLogID + " AND FieldName='CustomerGroup'"));
+        DataMethods2.glDBDelete(oClientInfo, "tsChangeLogTables", "EntityID=1100");
+    }
 }

@@ -11,11 +11,16 @@ public class BaseDataSavesTests
 {
     static readonly string msAppPath = Path.Combine(Path.GetTempPath(), "BaseDataSavesTests");
 
-    // A table definition file under the application path (ie50/...), one text column a name.
+    // A table definition file under the application path (ie50/...): a text column a name, an
+    // integer column a name with "#", a required one with "!".
     static void mTableDef(string sFile, params string[] sColumns)
     {
         string sXml = "<Table>";
-        foreach (string sColumn in sColumns) sXml += "<" + sColumn + "><DBTYPE>" + (sColumn.EndsWith("ID") || sColumn.EndsWith("Number") ? 1 : 0) + "</DBTYPE></" + sColumn + ">";
+        foreach (string sColumn in sColumns)
+        {
+            string sName = sColumn.TrimEnd('#', '!');
+            sXml += "<" + sName + "><DBTYPE>" + (sColumn.Contains("#") ? 1 : 0) + "</DBTYPE><REQUIRED>" + (sColumn.Contains("!") ? 1 : 0) + "</REQUIRED></" + sName + ">";
+        }
         string sPath = Path.Combine(msAppPath, "ie50", sFile);
         Directory.CreateDirectory(Path.GetDirectoryName(sPath));
         File.WriteAllText(sPath, sXml + "</Table>");
@@ -48,7 +53,7 @@ public class BaseDataSavesTests
     public void ResourcePlanningSaveCreatesPlanningsWithTheirValues()
     {
         var oClientInfo = goSession();
-        mTableDef("base/Resources/tableResourcePlannings.xml", "PlanningDesc", "PlanningTypeID");
+        mTableDef("base/Resources/tableResourcePlannings.xml", "PlanningDesc", "PlanningTypeID#");
         DataMethods2.glDBDelete(oClientInfo, "tdResourcePlannings", "PlanningDesc LIKE 'Plan 27%'");
         string sFirst = gsSaved(oClientInfo, goSave("ResourcePlannings", "", "<txtPlanningDesc>Plan 27 A</txtPlanningDesc><cboPlanningTypeID>2</cboPlanningTypeID>"));
         string sSecond = gsSaved(oClientInfo, goSave("ResourcePlannings", "", "<txtPlanningDesc>Plan 27 B</txtPlanningDesc>"));
@@ -97,7 +102,7 @@ public class BaseDataSavesTests
     public void ReminderLevelSaveRefusesATakenLevelAndOneBeyondTheConditionsMaximum()
     {
         var oClientInfo = goSession();
-        mTableDef("Accounting/Base/Reminder/TableReminderLevels.xml", "LevelNumber", "ReminderCondition");
+        mTableDef("Accounting/Base/Reminder/TableReminderLevels.xml", "LevelNumber#", "ReminderCondition#");
         DataMethods2.glDBDelete(oClientInfo, "tdReminderLevels", "ReminderCondition=2700001");
         DataMethods2.glDBDelete(oClientInfo, "tdReminderConditions", "ConditionID=2700001");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdReminderConditions (ConditionID, MaxReminderLevel) VALUES (2700001, 2)");
@@ -108,5 +113,57 @@ public class BaseDataSavesTests
         mRefused(oClientInfo, goSave("ReminderLevels", "", Level("2")), "Die Mahnstufe ist bereits vergeben");
         mRefused(oClientInfo, goSave("ReminderLevels", "", Level("3")), "max. 2");
         mRefused(oClientInfo, goSave("ReminderLevels", "", Level("x")), "nur Ziffern");
+    }
+
+    // 094 ImpersonalAccounts: checked before the General save (number given and free, a
+    // sub-account has a main account), after it an account without direct posting is marked so.
+    [Fact]
+    public void ImpersonalAccountSaveChecksNumberAndSubAccountAroundTheSave()
+    {
+        var oClientInfo = goSession();
+        mTableDef("accounting/impersonalaccounts/table.xml", "AccountNumber", "AccountDesc");
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "Accounting_AccountDivisions", 0);
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "Accounting_CheckAccountNumberLength", 0);
+        DataMethods2.glDBDelete(oClientInfo, "tdImpersonalAccounts", "AccountNumber LIKE '27%'");
+        string sFirst = gsSaved(oClientInfo, goSave("ImpersonalAccounts", "", "<txtAccountNumber>27001</txtAccountNumber><txtAccountDesc>Kasse 27</txtAccountDesc><chkDirectPosting>-1</chkDirectPosting>"));
+        string sSecond = gsSaved(oClientInfo, goSave("ImpersonalAccounts", "", "<txtAccountNumber>27002</txtAccountNumber><txtAccountDesc>Bank 27</txtAccountDesc>"));
+        Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "DirectPosting", "tdImpersonalAccounts", "AccountID=" + sFirst));
+        Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "DirectPosting", "tdImpersonalAccounts", "AccountID=" + sSecond, 9));
+        mRefused(oClientInfo, goSave("ImpersonalAccounts", "", "<txtAccountNumber>27001</txtAccountNumber>"), "existiert bereits");
+        mRefused(oClientInfo, goSave("ImpersonalAccounts", "", "<txtAccountDesc>ohne Nummer</txtAccountDesc>"), "Kontonummer");
+        mRefused(oClientInfo, goSave("ImpersonalAccounts", "", "<txtAccountNumber>27003</txtAccountNumber><chkIsSubAccount>-1</chkIsSubAccount>"), "Hauptkonto");
+    }
+
+    // 098 Divisions: the General save of the division, then its address as general properties
+    // of that division.
+    [Fact]
+    public void DivisionSaveKeepsTheDivisionsAddressAsItsProperties()
+    {
+        var oClientInfo = goSession();
+        mTableDef("base/divisions/table.xml", "DivisionID#!", "MenuText");
+        DataMethods2.glDBDelete(oClientInfo, "tdDivisions", "DivisionID IN (2701, 2702)");
+        foreach (string sID in new[] { "2701", "2702" })
+            Assert.Equal(sID, gsSaved(oClientInfo, goSave("Divisions", "", "<txtDivisionID>" + sID + "</txtDivisionID><txtMenuText>Werk " + sID + "</txtMenuText>" +
+                "<txtDatabaseDesc>Werk " + sID + " GmbH</txtDatabaseDesc><txtStreet>Weg 1</txtStreet><cboCountry>DE</cboCountry><txtPostalCode>5000" + sID.Substring(3) + "</txtPostalCode>" +
+                "<txtCity>Köln</txtCity><txtEMail>w@example.org</txtEMail><txtAddressLine></txtAddressLine><txtPhoneNr></txtPhoneNr><txtFaxNr></txtFaxNr>")));
+        Assert.Equal("Werk 2701 GmbH", GeneralProperties.gsGetGeneralProperty(oClientInfo, "DatabaseDesc", "", 2701));
+        Assert.Equal("50002", GeneralProperties.gsGetGeneralProperty(oClientInfo, "PostalCode", "", 2702));
+        mRefused(oClientInfo, goSave("Divisions", "", "<txtMenuText>ohne Nummer</txtMenuText><txtDatabaseDesc>x</txtDatabaseDesc>"), "Missing;DivisionID");
+    }
+
+    // 098 UserLanguage: a language saved without an internal number gets the next one.
+    [Fact]
+    public void UserLanguageSaveNumbersANewLanguage()
+    {
+        var oClientInfo = goSession();
+        mTableDef("base/userlanguages/table.xml", "LanguageID!", "LanguageDesc");
+        DataMethods2.glDBDelete(oClientInfo, "tdUserLanguages", "LanguageID IN ('x27a', 'x27b')");
+        gsSaved(oClientInfo, goSave("UserLanguages", "", "<txtLanguageID>x27a</txtLanguageID><txtLanguageDesc>Sprache A</txtLanguageDesc>"));
+        gsSaved(oClientInfo, goSave("UserLanguages", "", "<txtLanguageID>x27b</txtLanguageID><txtLanguageDesc>Sprache B</txtLanguageDesc><txtLanguageInternalID>0</txtLanguageInternalID>"));
+        int lA = DataMethods.glGetDBValue(oClientInfo, "LanguageInternalID", "tdUserLanguages", "LanguageID='x27a'");
+        int lB = DataMethods.glGetDBValue(oClientInfo, "LanguageInternalID", "tdUserLanguages", "LanguageID='x27b'");
+        Assert.NotEqual(0, lA);
+        Assert.NotEqual(lA, lB);
+        mRefused(oClientInfo, goSave("UserLanguages", "", "<txtLanguageDesc>ohne Kennung</txtLanguageDesc>"), "Missing;LanguageID");
     }
 }
