@@ -971,7 +971,7 @@ INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords)
   ('BaseAddresses', 'Adressen', 'Addresses', -1), ('BaseCustomers', 'Kunden', 'Customers', -1), ('BaseSuppliers', 'Lieferanten', 'Suppliers', -1),
   ('BaseProspects', 'Interessenten', 'Prospects', -1), ('BaseRepresentatives', 'Vertreter', 'Representatives', -1),
   ('BaseEmployees', 'Mitarbeiter', 'Employees', -1), ('BaseCompetitors', 'Wettbewerber', 'Competitors', -1), ('BasePartners', 'Partner', 'Partners', -1),
-  ('BaseContacts', 'Ansprechpartner', 'Contacts', -1), ('Products', 'Artikel', 'Products', -1) ON CONFLICT DO NOTHING;
+  ('BaseContacts', 'Ansprechpartner', 'Contacts', -1), ('BaseProducts', 'Artikel', 'Products', -1) ON CONFLICT DO NOTHING;
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('BaseAddresses', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
   ('BaseCustomers', 1, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopCustomers'),
@@ -988,13 +988,13 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('BasePartners', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
   ('BasePartners', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Partners'),
   ('BaseContacts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
--- 100: the product dialog (page 0 the product, its prices and discounts; 1 valuation; 2 variants;
--- 3 the web shop's data and documents).
-  ('Products', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductMain'),
-  ('Products', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductValuation'),
-  ('Products', 2, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductVariants'),
-  ('Products', 3, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopProducts'),
-  ('Products', 3, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopDocuments'),
+-- 100: the product dialog (page 0 the product; 1 valuation; 2 variants; 3 the web shop's data and
+-- documents).
+  ('BaseProducts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductMain'),
+  ('BaseProducts', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductValuation'),
+  ('BaseProducts', 2, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductVariants'),
+  ('BaseProducts', 3, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopProducts'),
+  ('BaseProducts', 3, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopDocuments'),
 -- 021, 094, 096-099, 101: plug-ins that save their own table or check before the save (below:
 -- a page saved by General, whose rows all name the page's table as General and ChangeLog read it).
   ('ResourcePlannings', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Resources', 'dorrador.BusinessTasks.Base.Updates.Resources.Plannings'),

@@ -35,6 +35,7 @@ public class AddressSavesTests
     public void CustomerDialogSavesAddressAndCustomerAndChecksTheVATId()
     {
         var oClientInfo = goSession();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdCustomers", "tsChangeLog");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "BaseCustomers_AutoCustomerNumber", 0);
         DataMethods2.glDBDelete(oClientInfo, "tdCustomers", "CustomerNumber LIKE 'K27-%'");
         DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "Name1 LIKE 'Kunde 27%'");
@@ -77,6 +78,7 @@ public class AddressSavesTests
     public void SupplierDialogSavesAddressAndSupplierAndRefusesABadEMail()
     {
         var oClientInfo = goSession();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdSuppliers");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "BaseAddresses_DontCheckEMail", 0);
         DataMethods2.glDBDelete(oClientInfo, "tdSuppliers", "SupplierNumber LIKE 'L27-%'");
         DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "Name1 LIKE 'Lieferant 27%'");
@@ -102,6 +104,7 @@ public class AddressSavesTests
     public void CustomerSaveWritesTheChangeLogOfItsFields()
     {
         var oClientInfo = goSession();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdCustomers", "tsChangeLog");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "BaseCustomers_AutoCustomerNumber", 0);
         DataMethods2.glDBDelete(oClientInfo, "tdCustomers", "CustomerNumber LIKE 'K27-L%'");
         DataMethods2.glDBDelete(oClientInfo, "tsChangeLogTables", "EntityID=1100");
@@ -121,5 +124,17 @@ public class AddressSavesTests
         Assert.Equal("Handel", DataMethods.gsGetDBValue(oClientInfo, "ValueOld", "tsChangeLogValues", "LogID=" + lLogID + " AND FieldName='CustomerGroup'"));
         Assert.Equal("Industrie", DataMethods.gsGetDBValue(oClientInfo, "ValueNew", "tsChangeLogValues", "LogID=" + lLogID + " AND FieldName='CustomerGroup'"));
         DataMethods2.glDBDelete(oClientInfo, "tsChangeLogTables", "EntityID=1100");
+    }
+}
+
+// The IDs that the saves of issue 27's tests draw (RecordID) come from 2750000 on, apart from the
+// fixed IDs of the other tests.
+static class Issue27IDs
+{
+    internal static void mFromOwnRange(ClientInfo oClientInfo, params string[] sTables)
+    {
+        foreach (string sTable in sTables)
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('" + sTable + "', 2750000) " +
+                "ON CONFLICT (TableName) DO UPDATE SET MaxRecordID = GREATEST(tsRecordIDs.MaxRecordID, 2750000)");
     }
 }

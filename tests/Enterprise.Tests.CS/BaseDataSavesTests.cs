@@ -26,6 +26,14 @@ public class BaseDataSavesTests
         File.WriteAllText(sPath, sXml + "</Table>");
     }
 
+    static ClientInfo goOwnIDs()
+    {
+        var oClientInfo = goSession();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdResourcePlannings", "tdPurchaseOrderStates", "tdSalesOrderStates", "tdOrderPosTexts", "tdReminderLevels",
+            "tdImpersonalAccounts", "tdUserLanguages");
+        return oClientInfo;
+    }
+
     static BaseUpdateInfo goSave(string sEdit, string sRecordID, string sValues, string sOrig = "<DlgParams/>")
     {
         return new BaseUpdateInfo { sEditName = sEdit, sAppPath = msAppPath, sRecordID = sRecordID, sXmlOrigValues = sOrig,
@@ -52,7 +60,7 @@ public class BaseDataSavesTests
     [Fact]
     public void ResourcePlanningSaveCreatesPlanningsWithTheirValues()
     {
-        var oClientInfo = goSession();
+        var oClientInfo = goOwnIDs();
         mTableDef("base/Resources/tableResourcePlannings.xml", "PlanningDesc", "PlanningTypeID#");
         DataMethods2.glDBDelete(oClientInfo, "tdResourcePlannings", "PlanningDesc LIKE 'Plan 27%'");
         string sFirst = gsSaved(oClientInfo, goSave("ResourcePlannings", "", "<txtPlanningDesc>Plan 27 A</txtPlanningDesc><cboPlanningTypeID>2</cboPlanningTypeID>"));
@@ -68,7 +76,7 @@ public class BaseDataSavesTests
     [Fact]
     public void OrderStateSaveWritesTheStatesOfItsEditAndRefusesATakenOrMissingDescription()
     {
-        var oClientInfo = goSession();
+        var oClientInfo = goOwnIDs();
         DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderStates", "StateDesc LIKE 'Status 27%'");
         DataMethods2.glDBDelete(oClientInfo, "tdSalesOrderStates", "StateDesc LIKE 'Status 27%'");
         string sPurchase = gsSaved(oClientInfo, goSave("BasePurchaseOrderStates", "", "<txtStateDesc>Status 27 A</txtStateDesc><chkTransformLock>-1</chkTransformLock>"));
@@ -85,7 +93,7 @@ public class BaseDataSavesTests
     [Fact]
     public void PositionTextSaveKeepsDescriptionGroupAndText()
     {
-        var oClientInfo = goSession();
+        var oClientInfo = goOwnIDs();
         DataMethods2.glDBDelete(oClientInfo, "tdOrderPosTexts", "TextDesc LIKE 'Text 27%'");
         string Page(string sDesc, string sText) => "<txtXmlMasterPage1><DlgParams><txtTextDesc>" + sDesc + "</txtTextDesc><cboTextGroup>G27</cboTextGroup><![CDATA[" + sText + "]]></DlgParams></txtXmlMasterPage1>";
         string sFirst = gsSaved(oClientInfo, goSave("PosTexts", "", Page("Text 27 A", "Lieferung frei Haus")));
@@ -101,7 +109,7 @@ public class BaseDataSavesTests
     [Fact]
     public void ReminderLevelSaveRefusesATakenLevelAndOneBeyondTheConditionsMaximum()
     {
-        var oClientInfo = goSession();
+        var oClientInfo = goOwnIDs();
         mTableDef("Accounting/Base/Reminder/TableReminderLevels.xml", "LevelNumber#", "ReminderCondition#");
         DataMethods2.glDBDelete(oClientInfo, "tdReminderLevels", "ReminderCondition=2700001");
         DataMethods2.glDBDelete(oClientInfo, "tdReminderConditions", "ConditionID=2700001");
@@ -120,7 +128,7 @@ public class BaseDataSavesTests
     [Fact]
     public void ImpersonalAccountSaveChecksNumberAndSubAccountAroundTheSave()
     {
-        var oClientInfo = goSession();
+        var oClientInfo = goOwnIDs();
         mTableDef("accounting/impersonalaccounts/table.xml", "AccountNumber", "AccountDesc");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "Accounting_AccountDivisions", 0);
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "Accounting_CheckAccountNumberLength", 0);
@@ -139,7 +147,7 @@ public class BaseDataSavesTests
     [Fact]
     public void DivisionSaveKeepsTheDivisionsAddressAsItsProperties()
     {
-        var oClientInfo = goSession();
+        var oClientInfo = goOwnIDs();
         mTableDef("base/divisions/table.xml", "DivisionID#!", "MenuText");
         DataMethods2.glDBDelete(oClientInfo, "tdDivisions", "DivisionID IN (2701, 2702)");
         foreach (string sID in new[] { "2701", "2702" })
@@ -155,7 +163,7 @@ public class BaseDataSavesTests
     [Fact]
     public void UserLanguageSaveNumbersANewLanguage()
     {
-        var oClientInfo = goSession();
+        var oClientInfo = goOwnIDs();
         mTableDef("base/userlanguages/table.xml", "LanguageID!", "LanguageDesc");
         DataMethods2.glDBDelete(oClientInfo, "tdUserLanguages", "LanguageID IN ('x27a', 'x27b')");
         gsSaved(oClientInfo, goSave("UserLanguages", "", "<txtLanguageID>x27a</txtLanguageID><txtLanguageDesc>Sprache A</txtLanguageDesc>"));

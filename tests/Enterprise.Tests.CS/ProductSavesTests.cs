@@ -21,7 +21,7 @@ public class ProductSavesTests
 
     static BaseUpdateInfo goSave(string sRecordID, string sOrig, string sValues)
     {
-        return new BaseUpdateInfo { sEditName = "Products", sAppPath = gsAppPath(), sRecordID = sRecordID, sXmlOrigValues = sOrig == "" ? "<DlgParams/>" : sOrig,
+        return new BaseUpdateInfo { sEditName = "BaseProducts", sAppPath = gsAppPath(), sRecordID = sRecordID, sXmlOrigValues = sOrig == "" ? "<DlgParams/>" : sOrig,
             sXmlNewValues = "<DlgParams>" + sValues + "</DlgParams>" };
     }
 
@@ -29,6 +29,7 @@ public class ProductSavesTests
     public void ProductDialogSavesNewProductsAndRefusesATakenOrMissingNumber()
     {
         var oClientInfo = goSession();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdProducts");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", 0);
         DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductNumber LIKE 'P27-%'");
 

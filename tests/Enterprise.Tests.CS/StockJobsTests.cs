@@ -39,12 +39,18 @@ public class StockJobsTests
             + lID + ", " + lID + ", " + cAdded + ", " + cRemoved + ", 'Stk', 2700001)");
     }
 
+    // The journals are taken away again after the run: the stock check of 152 reads all.
+    static void mDeleteJournals(ClientInfo oClientInfo)
+    {
+        DataMethods2.glDBDelete(oClientInfo, "tdStockJournalWarehouse", "JournalMainID BETWEEN 2700001 AND 2700099");
+        DataMethods2.glDBDelete(oClientInfo, "tdStockJournalMain", "JournalMainID BETWEEN 2700001 AND 2700099");
+        DataMethods2.glDBDelete(oClientInfo, "tdStockSessionPos", "PosID BETWEEN 2700001 AND 2700099");
+    }
+
     static void mClearStock(ClientInfo oClientInfo)
     {
-        DataMethods2.glDBDelete(oClientInfo, "tdStockJournalWarehouse", "JournalMainID BETWEEN 2700001 AND 2799999");
-        DataMethods2.glDBDelete(oClientInfo, "tdStockJournalMain", "JournalMainID BETWEEN 2700001 AND 2799999");
-        DataMethods2.glDBDelete(oClientInfo, "tdStockSessionPos", "PosID BETWEEN 2700001 AND 2799999");
-        DataMethods2.glDBDelete(oClientInfo, "tdStockWarehouses", "StockWarehouseID BETWEEN 2700001 AND 2799999");
+        mDeleteJournals(oClientInfo);
+        DataMethods2.glDBDelete(oClientInfo, "tdStockWarehouses", "StockWarehouseID BETWEEN 2700001 AND 2700099");
         DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductID BETWEEN 2700001 AND 2700009");
         DataMethods2.glDBDelete(oClientInfo, "tdWarehouses", "WarehouseID=2700001");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID, WarehouseType) VALUES (2700001, 'L27', 2700001, 1)");
@@ -78,6 +84,7 @@ public class StockJobsTests
         // Product 2: nothing before, all 6 removed again in March.
         Assert.Equal("0", gsShelfLife(oClientInfo, 2700002, "Desc1")[0]);
         Assert.Equal("6", gsShelfLife(oClientInfo, 2700002, "Desc2")[0]);
+        mDeleteJournals(oClientInfo);
     }
 
     [Fact]
@@ -106,10 +113,11 @@ public class StockJobsTests
     public void WarehouseStructureCreatesItsLocationsWhichAreDeletedOnlyWithoutStock()
     {
         var oClientInfo = goSession();
-        DataMethods2.glDBDelete(oClientInfo, "tdStockWarehouses", "StockWarehouseID BETWEEN 2700001 AND 2799999");
+        DataMethods2.glDBDelete(oClientInfo, "tdStockWarehouses", "StockWarehouseID BETWEEN 2700001 AND 2700099");
         DataMethods2.glDBDelete(oClientInfo, "tdWarehouseDimensions", "WarehouseID=2700010");
         DataMethods2.glDBDelete(oClientInfo, "tdWarehouses", "MainParentID=2700010 OR WarehouseID=2700010");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID, WarehouseType) VALUES (2700010, 'Halle 27', 2700010, 1)");
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdWarehouses");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "WarehouseLocationsShortDesc", 0);
 
         string sErr = "";
