@@ -966,12 +966,17 @@ ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD C
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierGroup varchar(50), ADD COLUMN IF NOT EXISTS CreationDate timestamp,
   ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
 -- 095: an address dialog saves the address (ForeignAddress, whose edit name says the role) and
--- hands its ID on (sNewParentID) to the save of the role's own row.
+-- hands its ID on (sNewParentID) to the save of the role's own row; its contacts page (the page
+-- of AddressesContacts.asp in tsBaseEditPages) saves the address's contacts.
+CREATE TABLE IF NOT EXISTS tsBaseEditPages (BaseEditName varchar(100), PageIndex integer NOT NULL DEFAULT 0, PageASP varchar(255), PRIMARY KEY (BaseEditName, PageIndex));
+INSERT INTO tsBaseEditPages (BaseEditName, PageIndex, PageASP) VALUES ('BaseAddresses', 1, 'Addresses/AddressesContacts.asp'),
+  ('BaseCustomers', 2, 'Addresses/AddressesContacts.asp'), ('BaseSuppliers', 1, 'Addresses/AddressesContacts.asp'),
+  ('BaseProspects', 1, 'Addresses/AddressesContacts.asp'), ('BaseRepresentatives', 1, 'Addresses/AddressesContacts.asp') ON CONFLICT DO NOTHING;
 INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES
   ('BaseAddresses', 'Adressen', 'Addresses', -1), ('BaseCustomers', 'Kunden', 'Customers', -1), ('BaseSuppliers', 'Lieferanten', 'Suppliers', -1),
   ('BaseProspects', 'Interessenten', 'Prospects', -1), ('BaseRepresentatives', 'Vertreter', 'Representatives', -1),
   ('BaseEmployees', 'Mitarbeiter', 'Employees', -1), ('BaseCompetitors', 'Wettbewerber', 'Competitors', -1), ('BasePartners', 'Partner', 'Partners', -1),
-  ('BaseContacts', 'Ansprechpartner', 'Contacts', -1), ('BaseProducts', 'Artikel', 'Products', -1) ON CONFLICT DO NOTHING;
+  ('BaseProducts', 'Artikel', 'Products', -1) ON CONFLICT DO NOTHING;
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('BaseAddresses', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
   ('BaseCustomers', 1, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopCustomers'),
@@ -987,7 +992,11 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('BaseCompetitors', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.CompetitorsMain'),
   ('BasePartners', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
   ('BasePartners', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Partners'),
-  ('BaseContacts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+  ('BaseAddresses', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+  ('BaseCustomers', 2, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+  ('BaseSuppliers', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+  ('BaseProspects', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+  ('BaseRepresentatives', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
 -- 100: the product dialog (page 0 the product; 1 valuation; 2 variants; 3 the web shop's data and
 -- documents).
   ('BaseProducts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductMain'),
@@ -1437,7 +1446,7 @@ CREATE TABLE IF NOT EXISTS tdLeads (LeadID integer PRIMARY KEY, AddressID intege
   RepresentativeID integer, TransferDate timestamp, MemoText text);
 CREATE TABLE IF NOT EXISTS tdLeadSources (SourceID integer PRIMARY KEY, SourceDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdLeadStates (StateID integer PRIMARY KEY, StateDesc varchar(100));
-CREATE TABLE IF NOT EXISTS tdCompetitors (CompetitorID integer PRIMARY KEY, AddressID integer);
+CREATE TABLE IF NOT EXISTS tdCompetitors (CompetitorID integer PRIMARY KEY, AddressID integer, CompetitorNumber varchar(50));
 CREATE TABLE IF NOT EXISTS tdLeadCompetitors (LeadID integer, CompetitorID integer);
 CREATE TABLE IF NOT EXISTS tdRepresentatives (RepresentativeID integer PRIMARY KEY, AddressID integer);
 CREATE TABLE IF NOT EXISTS tdPartners (PartnerID integer PRIMARY KEY, AddressID integer);
@@ -2902,6 +2911,19 @@ ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS MarketingAttribute varchar(100)
   ADD COLUMN IF NOT EXISTS PortalID varchar(50), ADD COLUMN IF NOT EXISTS NoNewsletters smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdProspects (ProspectID integer PRIMARY KEY, AddressID integer, ProspectNumber varchar(50), ProspectGroup varchar(50),
   Representative integer NOT NULL DEFAULT 0, ProspectSource varchar(100));
+-- 095: who created and changed the rows that the role dialogs save (issue 27).
+ALTER TABLE tdProspects ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdPartners ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdCompetitors ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdEmployees ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
+-- A new employee becomes a resource (121 Resource.glGetEmployeeResource) of no group.
+ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS ResourceTypeID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ResourceDesc varchar(255),
+  ADD COLUMN IF NOT EXISTS ResourceGroupID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS UserInitials varchar(50);
 CREATE TABLE IF NOT EXISTS tdAddressSectors (AddressID integer PRIMARY KEY, IndustrySectorID integer);
 CREATE TABLE IF NOT EXISTS tdMarketingGroupMembers (MarketingGroup varchar(100), AddressID integer);
 CREATE TABLE IF NOT EXISTS tdCMSSiteTypeCreateProspects (SiteTypeID integer PRIMARY KEY, FieldInfo text, FieldNames text, FieldKeys text,

@@ -125,6 +125,70 @@ public class AddressSavesTests
         Assert.Equal("Industrie", DataMethods.gsGetDBValue(oClientInfo, "ValueNew", "tsChangeLogValues", "LogID=" + lLogID + " AND FieldName='CustomerGroup'"));
         DataMethods2.glDBDelete(oClientInfo, "tsChangeLogTables", "EntityID=1100");
     }
+
+    // The other roles' dialogs (095 Prospects, Representatives, Partners, CompetitorsMain,
+    // Employees): the address and the role's row with its number; a role without a name is
+    // refused by the address save, a prospect without a number by its own check.
+    [Fact]
+    public void RoleDialogsSaveAddressAndRoleRow()
+    {
+        var oClientInfo = goSession();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdProspects", "tdRepresentatives", "tdPartners", "tdCompetitors", "tdEmployees", "tdResources");
+        var oRoles = new[] {
+            new[] { "BaseProspects", "base/addresses/tableprospects.xml", "tdProspects", "ProspectID", "ProspectNumber" },
+            new[] { "BaseRepresentatives", "base/addresses/tablerepresentatives.xml", "tdRepresentatives", "RepresentativeID", "RepresentativeNumber" },
+            new[] { "BasePartners", "crm/partner/partner/tablePartners.xml", "tdPartners", "PartnerID", "PartnerNumber" },
+            new[] { "BaseCompetitors", "base/addresses/tableCompetitors.xml", "tdCompetitors", "CompetitorID", "CompetitorNumber" },
+            new[] { "BaseEmployees", "base/addresses/tableEmployees.xml", "tdEmployees", "EmployeeID", "EmployeeNumber" } };
+        string sApp = gsAppPath();
+        foreach (string[] oRole in oRoles)
+        {
+            string sFile = Path.Combine(sApp, "ie50", oRole[1]);
+            Directory.CreateDirectory(Path.GetDirectoryName(sFile));
+            File.WriteAllText(sFile, "<Table><" + oRole[4] + "><DBTYPE>0</DBTYPE></" + oRole[4] + "></Table>");
+            DataMethods2.glDBDelete(oClientInfo, oRole[2], oRole[4] + " LIKE 'R27-%'");
+            foreach (string sNo in new[] { "1", "2" })
+            {
+                var oSave = goSave(oRole[0], "", "", "<txtName1>" + oRole[0] + " 27 " + sNo + "</txtName1><txt" + oRole[4] + ">R27-" + sNo + "</txt" + oRole[4] + ">");
+                Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oSave), oRole[0] + ": " + oClientInfo.oErrors.sErrText());
+                Assert.Equal(oSave.sNewParentID, DataMethods.gsGetDBValue(oClientInfo, "AddressID", oRole[2], oRole[4] + "='R27-" + sNo + "'"));
+                Assert.Equal(oRole[0] + " 27 " + sNo, DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdAddresses", "AddressID=" + oSave.sNewParentID));
+            }
+            oClientInfo.oErrors.bClear();
+            Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave(oRole[0], "", "", "<txt" + oRole[4] + ">R27-3</txt" + oRole[4] + ">")), oRole[0]);
+            Assert.Contains("Missing;Name1", oClientInfo.oErrors.sErrText());
+            oClientInfo.oErrors.bClear();
+        }
+        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("BaseProspects", "", "", "<txtName1>Ohne Nummer 27</txtName1>")));
+        Assert.Contains("Interessentennummer", oClientInfo.oErrors.sErrText());
+        oClientInfo.oErrors.bClear();
+    }
+
+    // 095 Contacts, the contacts page of a customer: new rows become contacts of the customer's
+    // address; a kept row without its matchcode is refused.
+    [Fact]
+    public void ContactsPageSavesTheContactsOfTheCustomersAddress()
+    {
+        var oClientInfo = goSession();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdContacts");
+        File.WriteAllText(Path.Combine(gsAppPath(), "ie50", "base", "addresses", "tablecontactsAddr.xml"),
+            "<Table><ContactMatchcode><DBTYPE>0</DBTYPE></ContactMatchcode><ContactDepartment><DBTYPE>0</DBTYPE></ContactDepartment><EMail><DBTYPE>0</DBTYPE></EMail></Table>");
+        DataMethods2.glDBDelete(oClientInfo, "tdContacts", "AddressID=12212");
+        var oSave = new BaseUpdateInfo { sEditName = "BaseCustomers", lPageIndex = 2, sAppPath = gsAppPath(), sRecordID = "12212", sXmlOrigValues = "<DlgParams/>",
+            sXmlNewValues = "<DlgParams><ContactMatchcode_R0>Schmidt, Anna</ContactMatchcode_R0><ContactDepartment_R0>Einkauf</ContactDepartment_R0>" +
+                "<ContactMatchcode_R1>Schmidt, Ben</ContactMatchcode_R1><EMail_R1>ben@example.org</EMail_R1></DlgParams>" };
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oSave), oClientInfo.oErrors.sErrText());
+        Assert.Equal("Einkauf", DataMethods.gsGetDBValue(oClientInfo, "Department", "tdContacts", "AddressID=12212 AND Matchcode='Schmidt, Anna'"));
+        Assert.Equal("ben@example.org", DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdContacts", "AddressID=12212 AND Matchcode='Schmidt, Ben'"));
+
+        string sContactID = DataMethods.gsGetDBValue(oClientInfo, "ContactID", "tdContacts", "AddressID=12212 AND Matchcode='Schmidt, Anna'");
+        oClientInfo.oErrors.bClear();
+        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, new BaseUpdateInfo { sEditName = "BaseCustomers", lPageIndex = 2, sAppPath = gsAppPath(), sRecordID = "12212",
+            sXmlOrigValues = "<DlgParams/>", sXmlNewValues = "<DlgParams><ContactID_R0>" + sContactID + "</ContactID_R0><ContactMatchcode_R0></ContactMatchcode_R0></DlgParams>" }));
+        Assert.Contains("Matchcode", oClientInfo.oErrors.sErrText());
+        oClientInfo.oErrors.bClear();
+        DataMethods2.glDBDelete(oClientInfo, "tdContacts", "AddressID=12212");
+    }
 }
 
 // The IDs that the saves of issue 27's tests draw (RecordID) come from 2750000 on, apart from the
