@@ -688,6 +688,9 @@ INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords)
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('Assets', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_UniqueNumberValidation'),
   ('Assets', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_AccrualDataValidation');
+-- The depreciation variants that the variant checks read (issue 27).
+CREATE TABLE IF NOT EXISTS tdAssetAccrualVariants (AssetAccrualVariantID integer PRIMARY KEY, AssetAccrualVariantName varchar(100),
+  AccrualType integer NOT NULL DEFAULT 0, BookingInterval integer NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- Accounting (issue 13): 086 Balance, 053 Cost, 057 PaymentSEPA, 109 Konfipay. Periods and user
@@ -3881,6 +3884,9 @@ CREATE TABLE IF NOT EXISTS tdMarketingTargetGroups (TargetGroupID integer PRIMAR
   TargetGroupFilterAll integer NOT NULL DEFAULT 0, Additive integer NOT NULL DEFAULT 0, ContactMethod integer NOT NULL DEFAULT 0,
   OnlyContacts integer NOT NULL DEFAULT 0, AddressAttributesClause text, ContactAttributesClause text, ContactFilterClause text,
   ContactGroups varchar(255), CRMEventID integer NOT NULL DEFAULT 0, CRMEventType integer NOT NULL DEFAULT 0, AutoRecalcDynamic smallint NOT NULL DEFAULT 0);
+-- 099: who created and changed a target group (TargetGroups save, issue 27).
+ALTER TABLE tdMarketingTargetGroups ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
 CREATE TABLE IF NOT EXISTS tdMarketingTargetGroupFilter (TargetGroupID integer, AddressID integer, AdditionalAddress smallint NOT NULL DEFAULT 0,
   DynamicGroupName varchar(100));
 CREATE TABLE IF NOT EXISTS tdMarketingTargetGroupsDynamic (TargetGroupID integer, DynamicGroupName varchar(100));

@@ -174,4 +174,58 @@ public class BaseDataSavesTests
         Assert.NotEqual(lA, lB);
         mRefused(oClientInfo, goSave("UserLanguages", "", "<txtLanguageDesc>ohne Kennung</txtLanguageDesc>"), "Missing;LanguageID");
     }
+
+    // 099 SalesContacts, TargetGroups, MailTemplates: a contact and a target group save their
+    // own rows (the target group from its first master page), a mail template's texts per
+    // language follow the General save of the template.
+    [Fact]
+    public void MarketingSavesWriteContactsTargetGroupsAndTemplateTexts()
+    {
+        var oClientInfo = goOwnIDs();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdSalesContacts", "tdMarketingTargetGroups", "tdMailTemplates");
+        mTableDef("CRM/Sales/TableSalesContacts.xml", "ContactDesc!", "AddressID#");
+        mTableDef("CRM/Marketing/Targets/TableTargetGroups.xml", "TargetGroupDesc!");
+        mTableDef("crm/mailtemplates/table.xml", "MailTemplateFrom");
+        DataMethods2.glDBDelete(oClientInfo, "tdSalesContacts", "ContactDesc LIKE 'Besuch 27%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdMarketingTargetGroups", "TargetGroupDesc LIKE 'Gruppe 27%'");
+
+        foreach (string sNo in new[] { "A", "B" })
+        {
+            string sContact = gsSaved(oClientInfo, goSave("SalesContacts", "", "<ContactDesc>Besuch 27 " + sNo + "</ContactDesc><AddressID>12211</AddressID>" +
+                "<txtContactDate>2025-02-03</txtContactDate><txtContactDateTime>10:30</txtContactDateTime>"));
+            Assert.Equal(new System.DateTime(2025, 2, 3, 10, 30, 0), DataMethods.gdtGetDBValue(oClientInfo, "ContactDate", "tdSalesContacts", "ContactID=" + sContact));
+            string sGroup = gsSaved(oClientInfo, goSave("TargetGroups", "", "<txtXmlMasterPage1><DlgParams><TargetGroupDesc>Gruppe 27 " + sNo + "</TargetGroupDesc></DlgParams></txtXmlMasterPage1>"));
+            Assert.Equal("Gruppe 27 " + sNo, DataMethods.gsGetDBValue(oClientInfo, "TargetGroupDesc", "tdMarketingTargetGroups", "TargetGroupID=" + sGroup));
+            string sTemplate = gsSaved(oClientInfo, goSave("MailTemplates", "", "<txtMailTemplateFrom>info@example.org</txtMailTemplateFrom><txtXmlMasterPage3><Param>" +
+                "<DE>&lt;DIV&gt;Hallo " + sNo + "&lt;/DIV&gt;</DE><MailTemplateSubjectDE>Angebot " + sNo + "</MailTemplateSubjectDE><EN></EN><MailTemplateSubjectEN></MailTemplateSubjectEN></Param></txtXmlMasterPage3>"));
+            Assert.Equal("Angebot " + sNo, DataMethods.gsGetDBValue(oClientInfo, "MailTemplateSubject", "tdMailTemplateTexts", "MailTemplateID=" + sTemplate + " AND TemplateLanguage='DE'"));
+            Assert.Contains("Hallo " + sNo, DataMethods.gsGetDBValue(oClientInfo, "TemplateText", "tdMailTemplateTexts", "MailTemplateID=" + sTemplate + " AND TemplateLanguage='DE'"));
+            Assert.False(DataMethods.gbDBExists(oClientInfo, "MailTemplateID", "tdMailTemplateTexts", "MailTemplateID=" + sTemplate + " AND TemplateLanguage='EN'"));
+        }
+        mRefused(oClientInfo, goSave("SalesContacts", "", "<AddressID>12211</AddressID>"), "Missing;ContactDesc");
+        mRefused(oClientInfo, goSave("TargetGroups", "", "<txtXmlMasterPage1><DlgParams><TargetGroupFilter>x</TargetGroupFilter></DlgParams></txtXmlMasterPage1>"), "Missing;TargetGroupDesc");
+    }
+
+    // 096: the checks of an existing depreciation variant (ranges, interval of a pool, the
+    // linear variant a degressive one changes to) and of a system booking type.
+    [Fact]
+    public void AssetVariantAndBookingTypeSavesRefuseWhatTheirChecksForbid()
+    {
+        var oClientInfo = goOwnIDs();
+        DataMethods2.glDBDelete(oClientInfo, "tdAssetAccrualVariants", "AssetAccrualVariantName='Linear 27'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAssetAccrualVariants (AssetAccrualVariantID, AssetAccrualVariantName, AccrualType, BookingInterval) VALUES (2700001, 'Linear 27', 0, 12)");
+        foreach (string sID in new[] { "2700002", "2700003" })
+            Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("AssetAccrualVariants", sID, "<txtValidFromDate>2025-01-01</txtValidFromDate><txtValidToDate>2025-12-31</txtValidToDate>" +
+                "<txtValidFromAmount>100</txtValidFromAmount><txtValidToAmount>1000</txtValidToAmount><cboAccrualType>3</cboAccrualType><cboBookingInterval>12</cboBookingInterval>" +
+                "<txtLinearVariantName>Linear 27</txtLinearVariantName>")), oClientInfo.oErrors.sErrText());
+        mRefused(oClientInfo, goSave("AssetAccrualVariants", "2700002", "<txtValidFromDate>2025-01-01</txtValidFromDate><txtValidToDate>2024-12-31</txtValidToDate>"), "Abschreibungsvariante");
+        mRefused(oClientInfo, goSave("AssetAccrualVariants", "2700002", "<txtValidFromAmount>100</txtValidFromAmount><txtValidToAmount>10</txtValidToAmount>"), "Abschreibungsvariante");
+        mRefused(oClientInfo, goSave("AssetAccrualVariants", "2700002", "<cboAccrualType>1</cboAccrualType><cboBookingInterval>1</cboBookingInterval>"), "Abschreibungsvariante");
+        mRefused(oClientInfo, goSave("AssetAccrualVariants", "2700002", "<cboAccrualType>3</cboAccrualType><cboBookingInterval>1</cboBookingInterval><txtLinearVariantName>Linear 27</txtLinearVariantName>"), "Linear");
+
+        string sSystem = "<DlgParams><txtIsSystem>-1</txtIsSystem><txtTypeDesc>Zugang</txtTypeDesc><txtBookingText>Zugang</txtBookingText></DlgParams>";
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("AssetBookingTypes", "2700001", "<txtTypeDesc>Zugang</txtTypeDesc><txtBookingText>Zugang</txtBookingText>", sSystem)));
+        mRefused(oClientInfo, goSave("AssetBookingTypes", "2700001", "<txtTypeDesc>Abgang</txtTypeDesc><txtBookingText>Zugang</txtBookingText>", sSystem), "Buchungstyp");
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("AssetBookingTypes", "2700002", "<txtTypeDesc>Abgang</txtTypeDesc>", "<DlgParams><txtTypeDesc>Zugang</txtTypeDesc></DlgParams>")));
+    }
 }
