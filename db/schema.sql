@@ -1518,6 +1518,22 @@ CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceL
 CREATE TABLE IF NOT EXISTS tdDiscountLists (DiscountListID integer PRIMARY KEY, DiscountListDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY, ConditionDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
+-- 101 (issue 27): a price or discount list's type (0 normal, else an action list), the list it
+-- is based on and its action list; discount matrices likewise; the price and discount matrices of
+-- product and customer price groups; delivery export formats and their columns.
+ALTER TABLE tdPriceLists ADD COLUMN IF NOT EXISTS PriceListType integer NOT NULL DEFAULT 0;
+ALTER TABLE tdDiscountLists ADD COLUMN IF NOT EXISTS DiscountListType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BaseDiscountList integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ActionDiscountList integer;
+ALTER TABLE tdCustomerGroups ADD COLUMN IF NOT EXISTS PriceListID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DiscountListID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdDiscountMatrixMain (MainMatrixID integer PRIMARY KEY, MatrixDesc varchar(100), DiscountMatrixType integer NOT NULL DEFAULT 0,
+  BaseDiscountMatrix integer NOT NULL DEFAULT 0, ActionDiscountMatrix integer);
+CREATE TABLE IF NOT EXISTS tdPriceGroupsProducts (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdPriceMatrix (MatrixID integer PRIMARY KEY, PriceGroupProduct varchar(50), PriceGroupCustomer varchar(50),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDiscountMatrix (MatrixID integer PRIMARY KEY, PriceGroupProduct varchar(50), PriceGroupCustomer varchar(50),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0, MainMatrixID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDeliveryExports (FormatName varchar(100) PRIMARY KEY, FormatDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdDeliveryExportColumns (FormatName varchar(100), PosIndex integer NOT NULL DEFAULT 0, ColName varchar(100));
 CREATE TABLE IF NOT EXISTS tdCollectiveInvoiceTypes (InvoiceName varchar(50) PRIMARY KEY, InvoiceDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdBankData (BankDataID integer PRIMARY KEY, CustomerID integer, BankIBAN varchar(34), BankBIC varchar(11),
   SEPAMandat varchar(50), SEPADate timestamp);

@@ -228,4 +228,81 @@ public class BaseDataSavesTests
         mRefused(oClientInfo, goSave("AssetBookingTypes", "2700001", "<txtTypeDesc>Abgang</txtTypeDesc><txtBookingText>Zugang</txtBookingText>", sSystem), "Buchungstyp");
         Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("AssetBookingTypes", "2700002", "<txtTypeDesc>Abgang</txtTypeDesc>", "<DlgParams><txtTypeDesc>Zugang</txtTypeDesc></DlgParams>")));
     }
+
+    // 101 PriceLists, DiscountLists, DiscountMatrixMain after the General save of the list: a
+    // list based on itself through another is refused, as is an action list that a customer uses.
+    [Fact]
+    public void PriceAndDiscountListSavesRefuseARingOfBasesAndAUsedActionList()
+    {
+        var oClientInfo = goOwnIDs();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdPriceLists", "tdDiscountLists", "tdDiscountMatrixMain");
+        mTableDef("sales/pricelists/table.xml", "PriceListDesc!", "BasePriceList#", "PriceListType#");
+        mTableDef("sales/discountlists/table.xml", "DiscountListDesc!", "BaseDiscountList#", "DiscountListType#");
+        mTableDef("sales/discountmatrix/table.xml", "MatrixDesc!", "BaseDiscountMatrix#", "DiscountMatrixType#");
+        DataMethods2.glDBDelete(oClientInfo, "tdCustomers", "CustomerID=2700001");
+        foreach (var oList in new[] { new[] { "PriceLists", "PriceListDesc", "BasePriceList", "PriceListType", "PriceListID" },
+            new[] { "DiscountLists", "DiscountListDesc", "BaseDiscountList", "DiscountListType", "DiscountListID" },
+            new[] { "DiscountMatrixMain", "MatrixDesc", "BaseDiscountMatrix", "DiscountMatrixType", "" } })
+        {
+            string sTable = "td" + oList[0];
+            DataMethods2.glDBDelete(oClientInfo, sTable, oList[1] + " LIKE 'Liste 27%'");
+            string sA = gsSaved(oClientInfo, goSave(oList[0], "", "<txt" + oList[1] + ">Liste 27 A</txt" + oList[1] + ">"));
+            string sB = gsSaved(oClientInfo, goSave(oList[0], "", "<txt" + oList[1] + ">Liste 27 B</txt" + oList[1] + "><txt" + oList[2] + ">" + sA + "</txt" + oList[2] + ">"));
+            Assert.Equal(sA, DataMethods.gsGetDBValue(oClientInfo, oList[2], sTable, oList[1] + "='Liste 27 B'"));
+            string sOrig = "<DlgParams><txt" + oList[1] + ">Liste 27 A</txt" + oList[1] + "></DlgParams>";
+            mRefused(oClientInfo, goSave(oList[0], sA, "<txt" + oList[1] + ">Liste 27 A</txt" + oList[1] + "><txt" + oList[2] + ">" + sB + "</txt" + oList[2] + ">", sOrig), "Ringverkettung");
+            mRefused(oClientInfo, goSave(oList[0], "", "<txt" + oList[2] + ">" + sA + "</txt" + oList[2] + ">"), "Missing;" + oList[1]);
+            if (oList[4] == "") continue;
+            DataMethods2.glDBDelete(oClientInfo, "tdCustomers", "CustomerID=2700001");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdCustomers (CustomerID, AddressID, " + oList[4] + ") VALUES (2700001, 12211, " + sB + ")");
+            string sOrigB = "<DlgParams><txt" + oList[1] + ">Liste 27 B</txt" + oList[1] + "></DlgParams>";
+            mRefused(oClientInfo, goSave(oList[0], sB, "<txt" + oList[1] + ">Liste 27 B</txt" + oList[1] + "><txt" + oList[3] + ">1</txt" + oList[3] + ">", sOrigB), "Kundenstamm");
+        }
+        DataMethods2.glDBDelete(oClientInfo, "tdCustomers", "CustomerID=2700001");
+    }
+
+    // 101 PriceGroupsCustomers, PriceGroupsProducts, DeliveryExports: a copied group or export
+    // format takes its source's matrix rows or columns.
+    [Fact]
+    public void CopiedPriceGroupsAndExportFormatsTakeTheRowsOfTheirSource()
+    {
+        var oClientInfo = goOwnIDs();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdPriceMatrix", "tdDiscountMatrix");
+        mTableDef("sales/pricegroupscustomers/table.xml", "PriceGroupName!", "PriceGroupDesc");
+        mTableDef("sales/pricegroupsproducts/table.xml", "PriceGroupName!", "PriceGroupDesc");
+        mTableDef("sales/deliveryexports/table.xml", "FormatName!", "FormatDesc");
+        DataMethods2.glDBDelete(oClientInfo, "tdPriceGroupsCustomers", "PriceGroupName LIKE 'K27%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdPriceGroupsProducts", "PriceGroupName LIKE 'A27%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdPriceMatrix", "PriceGroupCustomer LIKE 'K27%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdDiscountMatrix", "PriceGroupCustomer LIKE 'K27%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdDeliveryExports", "FormatName LIKE 'F27%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdDeliveryExportColumns", "FormatName LIKE 'F27%'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPriceMatrix (MatrixID, PriceGroupProduct, PriceGroupCustomer, Quantity, Price) VALUES " +
+            "(2700001, 'A27-0', 'K27-0', 0, 10), (2700002, 'A27-0', 'K27-0', 50, 9)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdDiscountMatrix (MatrixID, PriceGroupProduct, PriceGroupCustomer, Quantity, Discount, MainMatrixID) VALUES (2700001, 'A27-0', 'K27-0', 0, 3, 0)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdDeliveryExportColumns (FormatName, PosIndex, ColName) VALUES ('F27-0', 1, 'OrderNumber'), ('F27-0', 2, 'ProductNumber')");
+
+        foreach (string sNo in new[] { "1", "2" })
+        {
+            var oProducts = goSave("PriceGroupsProducts", "", "<txtPriceGroupName>A27-" + sNo + "</txtPriceGroupName>");
+            oProducts.sCopySourceID = "A27-0";
+            Assert.Equal("A27-" + sNo, gsSaved(oClientInfo, oProducts));
+            Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdPriceMatrix", "PriceGroupProduct='A27-" + sNo + "' AND PriceGroupCustomer='K27-0'"));
+        }
+        foreach (string sNo in new[] { "1", "2" })
+        {
+            var oCustomers = goSave("PriceGroupsCustomers", "", "<txtPriceGroupName>K27-" + sNo + "</txtPriceGroupName>");
+            oCustomers.sCopySourceID = "K27-0";
+            Assert.Equal("K27-" + sNo, gsSaved(oClientInfo, oCustomers));
+            Assert.Equal(9m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdPriceMatrix", "PriceGroupCustomer='K27-" + sNo + "' AND Quantity=50", 0m));
+            Assert.Equal(3m, DataMethods.gcGetDBValue(oClientInfo, "Discount", "tdDiscountMatrix", "PriceGroupCustomer='K27-" + sNo + "'", 0m));
+            var oExport = goSave("DeliveryExports", "", "<txtFormatName>F27-" + sNo + "</txtFormatName>");
+            oExport.sCopySourceID = "F27-0";
+            gsSaved(oClientInfo, oExport);
+            Assert.Equal("ProductNumber", DataMethods.gsGetDBValue(oClientInfo, "ColName", "tdDeliveryExportColumns", "FormatName='F27-" + sNo + "' AND PosIndex=2"));
+        }
+        mRefused(oClientInfo, goSave("PriceGroupsCustomers", "", "<txtPriceGroupDesc>ohne Namen</txtPriceGroupDesc>"), "Missing;PriceGroupName");
+        DataMethods2.glDBDelete(oClientInfo, "tdPriceMatrix", "PriceGroupCustomer LIKE 'K27%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdDiscountMatrix", "PriceGroupCustomer LIKE 'K27%'");
+    }
 }
