@@ -313,6 +313,9 @@ CREATE TABLE tdMailContents (ContentID integer PRIMARY KEY, PrivateDocID integer
 -- What deleting a document clears besides its own rows.
 CREATE TABLE IF NOT EXISTS tdWebShopProductDocuments (ProductID integer, DocumentID integer, PRIMARY KEY (ProductID, DocumentID));
 CREATE TABLE IF NOT EXISTS tdProductCatalogs (CatalogID integer PRIMARY KEY);
+-- 097 (issue 27): a catalog's direct name, also per language, which WPProductCatalogs keeps unique.
+ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS DirectCallName varchar(255);
+CREATE TABLE IF NOT EXISTS tdProductCatalogDesc (CatalogID integer, LanguageID varchar(10), DirectCallName varchar(255), PRIMARY KEY (CatalogID, LanguageID));
 ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS DocumentIDLarge integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DocumentIDSmall integer NOT NULL DEFAULT 0;
 
 -- The handler that back-fills document sizes when a workplace starts, and the server process

@@ -305,4 +305,46 @@ public class BaseDataSavesTests
         DataMethods2.glDBDelete(oClientInfo, "tdPriceMatrix", "PriceGroupCustomer LIKE 'K27%'");
         DataMethods2.glDBDelete(oClientInfo, "tdDiscountMatrix", "PriceGroupCustomer LIKE 'K27%'");
     }
+
+    // 097 Warehouses after the General save: a new warehouse belongs to the session's division
+    // and is locked as its type says; without a type the save is refused.
+    [Fact]
+    public void WarehouseSaveGivesTheDivisionAndTheLockOfItsType()
+    {
+        var oClientInfo = goOwnIDs();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdWarehouses", "tdStockLockInfo");
+        mTableDef("stock/warehouses/table.xml", "WarehouseDesc!", "WarehouseType#");
+        DataMethods2.glDBDelete(oClientInfo, "tdWarehouseTypes", "WarehouseTypeID=2700001");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWarehouseTypes (WarehouseTypeID, WarehouseTypeDesc, MovementExclusion) VALUES (2700001, 'Sperrlager 27', 'Stock')");
+        DataMethods2.glDBDelete(oClientInfo, "tdWarehouses", "WarehouseDesc LIKE 'Lager 27%'");
+        string sFree = gsSaved(oClientInfo, goSave("Warehouses", "", "<txtWarehouseDesc>Lager 27 A</txtWarehouseDesc><cboWarehouseType>1</cboWarehouseType>"));
+        string sLocked = gsSaved(oClientInfo, goSave("Warehouses", "", "<txtWarehouseDesc>Lager 27 B</txtWarehouseDesc><cboWarehouseType>2700001</cboWarehouseType>"));
+        Assert.True(DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdWarehouseDivisions", "WarehouseID=" + sFree + " AND DivisionID=" + oClientInfo.oClientProperties.lDivisionNr));
+        Assert.Equal("Stock", DataMethods.gsGetDBValue(oClientInfo, "i.MovementExclusion", "tdStockLockInfo i INNER JOIN tdStockLockWarehouse w ON i.StockLockID=w.StockLockID", "w.WarehouseID=" + sLocked));
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "StockLockID", "tdStockLockWarehouse", "WarehouseID=" + sFree));
+        oClientInfo.oErrors.bClear();
+        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("Warehouses", sFree, "<txtWarehouseDesc>Lager 27 A</txtWarehouseDesc>", "<DlgParams><txtWarehouseDesc>Lager 27 A</txtWarehouseDesc></DlgParams>")));
+        oClientInfo.oErrors.bClear();
+    }
+
+    // 097 WPProductCatalogs after the General save: a direct name once only; a copied catalog
+    // takes the products of its source.
+    [Fact]
+    public void ProductCatalogSaveKeepsDirectNamesUniqueAndCopiesTheProducts()
+    {
+        var oClientInfo = goOwnIDs();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdProductCatalogs");
+        mTableDef("webportal/productcatalogs/table.xml", "CatalogName!", "DirectCallName");
+        DataMethods2.glDBDelete(oClientInfo, "tdProductCatalogProducts", "CatalogID IN (SELECT CatalogID FROM tdProductCatalogs WHERE CatalogName LIKE 'Katalog 27%')");
+        DataMethods2.glDBDelete(oClientInfo, "tdProductCatalogs", "CatalogName LIKE 'Katalog 27%'");
+        string sA = gsSaved(oClientInfo, goSave("WPProductCatalogs", "", "<txtCatalogName>Katalog 27 A</txtCatalogName><txtDirectCallName>katalog-27-a</txtDirectCallName>"));
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductCatalogProducts (CatalogID, ProductID, ProductSortOrder) VALUES (" + sA + ", 9211, 1), (" + sA + ", 9212, 2)");
+        var oCopy = goSave("WPProductCatalogs", "", "<txtCatalogName>Katalog 27 B</txtCatalogName><txtDirectCallName>katalog-27-b</txtDirectCallName>");
+        oCopy.sCopySourceID = sA;
+        string sB = gsSaved(oClientInfo, oCopy);
+        Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdProductCatalogProducts", "CatalogID=" + sB));
+        mRefused(oClientInfo, goSave("WPProductCatalogs", sB, "<txtCatalogName>Katalog 27 B</txtCatalogName><txtDirectCallName>katalog-27-a</txtDirectCallName>",
+            "<DlgParams><txtCatalogName>Katalog 27 B</txtCatalogName><txtDirectCallName>katalog-27-b</txtDirectCallName></DlgParams>"), "Direktname");
+        mRefused(oClientInfo, goSave("WPProductCatalogs", "", "<txtDirectCallName>katalog-27-c</txtDirectCallName>"), "Missing;CatalogName");
+    }
 }
