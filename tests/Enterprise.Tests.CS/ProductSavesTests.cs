@@ -15,7 +15,7 @@ public class ProductSavesTests
         string sDir = Path.Combine(sPath, "ie50", "base", "products");
         Directory.CreateDirectory(sDir);
         File.WriteAllText(Path.Combine(sDir, "tableproducts.xml"), "<Table><ProductNumber><DBTYPE>0</DBTYPE><REQUIRED>1</REQUIRED></ProductNumber>" +
-            "<Name1><DBTYPE>0</DBTYPE></Name1><BaseUnit><DBTYPE>0</DBTYPE></BaseUnit><ProductGroup><DBTYPE>0</DBTYPE></ProductGroup></Table>");
+            "<Name1><DBTYPE>0</DBTYPE></Name1><EANNumber><DBTYPE>0</DBTYPE></EANNumber><BaseUnit><DBTYPE>0</DBTYPE></BaseUnit><ProductGroup><DBTYPE>0</DBTYPE></ProductGroup></Table>");
         return sPath;
     }
 
@@ -48,5 +48,36 @@ public class ProductSavesTests
         oClientInfo.oErrors.bClear();
         Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("", "", "<txtName1>Ohne Nummer</txtName1>")));
         Assert.Contains("Missing;ProductNumber", oClientInfo.oErrors.sErrText());
+    }
+
+    // With CheckEAN, an EAN number is given once: the product page (ProductMain) refuses one that
+    // a variant or product holds, the variants page (ProductVariants) one that a product holds.
+    [Fact]
+    public void ProductAndVariantPagesRefuseAnEANNumberGivenElsewhere()
+    {
+        var oClientInfo = goSession();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdProducts");
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", -1);
+        DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductNumber LIKE 'P27-E%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdProductVariants", "VariantID=2700001");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductVariants (VariantID, ProductID, VariantDesc, EANNumber) VALUES (2700001, 9561, 'rot/S', '4000000027009')");
+
+        foreach (string sNo in new[] { "1", "2" })
+            Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("", "", "<txtProductNumber>P27-E" + sNo + "</txtProductNumber><txtEANNumber>400000002700" + sNo + "</txtEANNumber>")),
+                oClientInfo.oErrors.sErrText());
+        oClientInfo.oErrors.bClear();
+        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("", "", "<txtProductNumber>P27-E3</txtProductNumber><txtEANNumber>4000000027009</txtEANNumber>")));
+        Assert.Contains("(Varianten)", oClientInfo.oErrors.sErrText());
+
+        oClientInfo.oErrors.bClear();
+        var oVariant = new BaseUpdateInfo { sEditName = "BaseProducts", lPageIndex = 2, sRecordID = "2700001", sXmlOrigValues = "<DlgParams/>",
+            sXmlNewValues = "<DlgParams><txtProductID>9561</txtProductID><txtEANNumber>4000000027001</txtEANNumber></DlgParams>" };
+        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, oVariant));
+        Assert.Contains("4000000027001", oClientInfo.oErrors.sErrText());
+        oClientInfo.oErrors.bClear();
+        oVariant.sXmlNewValues = "<DlgParams><txtProductID>9561</txtProductID><txtEANNumber>4000000027009</txtEANNumber></DlgParams>";
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oVariant), oClientInfo.oErrors.sErrText());
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", 0);
+        DataMethods2.glDBDelete(oClientInfo, "tdProductVariants", "VariantID=2700001");
     }
 }
