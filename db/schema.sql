@@ -2975,9 +2975,11 @@ INSERT INTO tdCMSSiteTypeCreateProspectFields (SiteTypeID, FieldName, Mandetory,
 -- ---------------------------------------------------------------------------------------------
 -- 017 BusinessTasks.Base.DataView.DataViews: the computed-field and temp-table handlers of the
 -- data views (DataViewData events of 049 by view name: before fills temp rows and adds fields,
--- after fills the computed values; EntityHistoryRecords and UserAttributes are named per view by
--- the customer's own views, so they have no row here). The temp rows they write, and the day view
--- "CurrentMonth" over them (ViewOrder the day of the month).
+-- after fills the computed values; UserAttributes is named per view by the customer's own views,
+-- so it has no row here; EntityHistoryRecords runs before every view (Common) and fills the temp
+-- rows of a view "EntityHistoryRead<entity>" or "EntityHistoryChange<entity>" from the records
+-- the user last read or saved, tsEntityRecordHistory). The temp rows they write, the day view
+-- "CurrentMonth" over them (ViewOrder the day of the month) and the customers last read.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tsDataViewTemp (ClientID varchar(50), TempID integer, TempSubID integer NOT NULL DEFAULT 0,
   DataViewName varchar(100), ViewOrder integer NOT NULL DEFAULT 0);
@@ -3010,6 +3012,19 @@ INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Cat
   ('CurrentMonth', 'TempID', 'Tag', 1, '*'), ('CurrentMonth', 'ViewOrder', 'Tag im Monat', 1, '*') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1701, 'Aktueller Monat', 'tsDataViewTemp.ViewOrder') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1701, 'CurrentMonth') ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tsEntityRecordHistory (EntityName varchar(100), UserName varchar(50), RecordHistory text, RecordSaveHistory text,
+  PRIMARY KEY (EntityName, UserName));
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'Common', 1, 17, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.EntityHistoryRecords')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName, DefaultClause) VALUES
+  ('EntityHistoryReadCustomers', 'Zuletzt gelesene Kunden', 'tsDataViewTemp', 'TempID', 'tsDataViewTemp.DataViewName=''EntityHistoryReadCustomers''')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES
+  ('EntityHistoryReadCustomers', 'TempID', 'Kunde', 1, '*'), ('EntityHistoryReadCustomers', 'TempSubID', 'Reihenfolge', 1, '*'),
+  ('EntityHistoryReadCustomers', 'ClientID', 'Sitzung', 0, '*') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1702, 'Zuletzt gelesene Kunden', 'tsDataViewTemp.TempSubID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1702, 'EntityHistoryReadCustomers') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 029 shopping cart: site type 29 (class 17) adds products to the visitor's cart (site 29), site

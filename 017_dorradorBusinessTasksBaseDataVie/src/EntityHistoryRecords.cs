@@ -47,9 +47,9 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
             DataMethods2.glDBDelete(oClientInfo, "tsDataViewTemp", "ClientID=" + DataTools.gsStr2Sql(oClientInfo.sClientID) +
                                                         " AND DataViewName=" + DataTools.gsStr2Sql(sFirstEntityHistoryView));
 
-            // The view name has the form EntityHistoryRead<sep><Entity> or
-            // EntityHistoryChange<sep><Entity>. Mid skips the prefix and one separator character.
-            // For example, "EntityHistoryRead_Customers" gives "Customers".
+            // The view name has the form EntityHistoryRead<Entity> or EntityHistoryChange<Entity>:
+            // Mid (1-based) starts right after the prefix, so "EntityHistoryReadCustomers" gives
+            // "Customers".
             if (sFirstEntityHistoryView.Left("EntityHistoryRead".Len()) == "EntityHistoryRead")
             {
                 sEntityName = sFirstEntityHistoryView.Mid("EntityHistoryRead".Len() + 1);
