@@ -1693,6 +1693,12 @@ ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD 
 -- 100 (issue 27): the EAN numbers that a product's and a variant's save keep unique (CheckEAN).
 ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS EANNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdProductUnitVariants (VariantID integer, ProductID integer, Unit varchar(50), UnitEANNumber varchar(50));
+-- 097 (issue 27): a dimension value's picture (copied with a copied dimension), the document texts
+-- with their languages (OrderTexts), the knowledge base entries (question and reply memo).
+ALTER TABLE tdDimensionValues ADD COLUMN IF NOT EXISTS DocumentID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdOrderTexts (TextID integer PRIMARY KEY, TextDesc varchar(255), DivisionNr integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdOrderTextLanguages (TextID integer, Language varchar(10), TextContent text);
+CREATE TABLE IF NOT EXISTS tdKnowledgeBase (KnowledgeBaseID integer PRIMARY KEY, EntryDesc varchar(255), EntryQuestion text, EntryReply text);
 -- 074 FrontendApp.ASPStockInfo: a product's own warehouse and the stock flag of its type.
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Warehouse integer NOT NULL DEFAULT 0;
 INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock) VALUES (0, 'Lagerartikel', -1);

@@ -347,4 +347,49 @@ public class BaseDataSavesTests
             "<DlgParams><txtCatalogName>Katalog 27 B</txtCatalogName><txtDirectCallName>katalog-27-b</txtDirectCallName></DlgParams>"), "Direktname");
         mRefused(oClientInfo, goSave("WPProductCatalogs", "", "<txtDirectCallName>katalog-27-c</txtDirectCallName>"), "Missing;CatalogName");
     }
+
+    // 097 Dimensions, OrderTexts, KnowledgeBaseEntry after the General save: a copied dimension
+    // takes its source's values (a serial-number dimension none, but its format), a copied text its
+    // languages, a knowledge base entry the question and reply of its pages.
+    [Fact]
+    public void CopiedDimensionsAndTextsTakeTheirSourcesRowsAndEntriesTheirMemos()
+    {
+        var oClientInfo = goOwnIDs();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdDimensions", "tdDimensionValues", "tdOrderTexts", "tdKnowledgeBase");
+        mTableDef("stock/dimensions/table.xml", "DimensionName!", "DimensionType#");
+        mTableDef("sales/ordertexts/table.xml", "TextDesc!", "DivisionNr#");
+        mTableDef("crm/knowledgebase/table.xml", "EntryDesc!");
+        DataMethods2.glDBDelete(oClientInfo, "tdDimensionTypes", "DimensionTypeID=2700001");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdDimensionTypes (DimensionTypeID, DimensionTypeDesc, IsSerialNumber) VALUES (2700001, 'Seriennummer 27', -1)");
+        DataMethods2.glDBDelete(oClientInfo, "tdDimensions", "DimensionName LIKE 'Dim 27%'");
+
+        foreach (string sNo in new[] { "1", "2" })
+        {
+            var oDimension = goSave("Dimensions", "", "<txtDimensionName>Dim 27 " + sNo + "</txtDimensionName><cboDimensionType>1</cboDimensionType>");
+            oDimension.sCopySourceID = "1";
+            string sDimension = gsSaved(oClientInfo, oDimension);
+            Assert.Equal(4 - 2, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdDimensionValues", "DimensionID=" + sDimension));
+            Assert.Equal("blau", DataMethods.gsGetDBValue(oClientInfo, "ValueDesc", "tdDimensionValues", "DimensionID=" + sDimension + " AND OrderIndex=2"));
+
+            var oText = goSave("OrderTexts", "", "<txtTextDesc>Text 27 " + sNo + "</txtTextDesc>");
+            string sSource = gsSaved(oClientInfo, oText);
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdOrderTextLanguages (TextID, Language, TextContent) VALUES (" + sSource + ", 'EN', 'Thank you')");
+            var oCopy = goSave("OrderTexts", "", "<txtTextDesc>Text 27 " + sNo + " Kopie</txtTextDesc>");
+            oCopy.sCopySourceID = sSource;
+            string sCopy = gsSaved(oClientInfo, oCopy);
+            Assert.Equal("Thank you", DataMethods.gsGetDBValue(oClientInfo, "TextContent", "tdOrderTextLanguages", "TextID=" + sCopy + " AND Language='EN'"));
+
+            string sEntry = gsSaved(oClientInfo, goSave("KnowledgeBase", "", "<txtEntryDesc>Frage 27 " + sNo + "</txtEntryDesc>" +
+                "<txtXmlMasterPage2><DlgParams><Text>Wie? " + sNo + "</Text></DlgParams></txtXmlMasterPage2><txtXmlMasterPage3><DlgParams><Text>So. " + sNo + "</Text></DlgParams></txtXmlMasterPage3>"));
+            Assert.Equal("Wie? " + sNo, DataMethods.gsGetDBValue(oClientInfo, "EntryQuestion", "tdKnowledgeBase", "KnowledgeBaseID=" + sEntry));
+            Assert.Equal("So. " + sNo, DataMethods.gsGetDBValue(oClientInfo, "EntryReply", "tdKnowledgeBase", "KnowledgeBaseID=" + sEntry));
+        }
+        var oSerial = goSave("Dimensions", "", "<txtDimensionName>Dim 27 S</txtDimensionName><cboDimensionType>2700001</cboDimensionType>");
+        oSerial.sCopySourceID = "1";
+        string sSerial = gsSaved(oClientInfo, oSerial);
+        Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdDimensionValues", "DimensionID=" + sSerial));
+        Assert.Equal(new string('~', 50), DataMethods.gsGetDBValue(oClientInfo, "DimensionFormat", "tdDimensions", "DimensionID=" + sSerial));
+        mRefused(oClientInfo, goSave("Dimensions", "", "<cboDimensionType>1</cboDimensionType>"), "Missing;DimensionName");
+        mRefused(oClientInfo, goSave("OrderTexts", "", "<txtDivisionNr>1</txtDivisionNr>"), "Missing;TextDesc");
+    }
 }
