@@ -948,6 +948,10 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('SalesAlternativePosTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.SalesAlternativePosTypes');
 -- The other save plug-ins of 021, 094-101 (issue 27), each on the page of its dialog. A plug-in
 -- that works on the record the page saved (sNewRecordID) follows the General save of its table.
+-- 094: liquidity schemas (their positions: 055) and the lines of cost objective allocations.
+CREATE TABLE IF NOT EXISTS tdLiquiditySchema (SchemaID integer PRIMARY KEY, SchemaDesc varchar(255), CreationDate timestamp, CreationUser varchar(50),
+  ChangeDate timestamp, ChangeUser varchar(50));
+CREATE TABLE IF NOT EXISTS tdCostObjectiveAllocationPos (PosID integer PRIMARY KEY, AllocationID integer, CostID integer, PosValue numeric(19,4));
 -- 098: the languages of users and their internal numbers; the accounts' sub-account and posting
 -- columns that 094's checks read.
 CREATE TABLE IF NOT EXISTS tdUserLanguages (LanguageID varchar(10) PRIMARY KEY, LanguageDesc varchar(100), LanguageInternalID integer NOT NULL DEFAULT 0);
@@ -2920,9 +2924,15 @@ CREATE TABLE IF NOT EXISTS tdDatevTransferBatches (BatchID integer PRIMARY KEY, 
 -- and values; the calculation as the server process "AccountingLiquidity" (sParams the dialog's
 -- <Values>: txtLiquiditySchema, cboInterval 0 day/1 week/2 month, txtDateTo, ...).
 -- ---------------------------------------------------------------------------------------------
-CREATE TABLE IF NOT EXISTS tdLiquiditySchemaPos (PosID integer PRIMARY KEY, SchemaID integer, PosIndex integer NOT NULL DEFAULT 0,
+CREATE TABLE IF NOT EXISTS tdLiquiditySchemaPos (PosID integer, SchemaID integer, PosIndex integer NOT NULL DEFAULT 0,
   PosTypeID integer NOT NULL DEFAULT 0, MethodID integer NOT NULL DEFAULT 0, PosDescription varchar(255), PaymentCondition integer NOT NULL DEFAULT 0,
-  PosValue varchar(255));
+  PosValue varchar(255), CalcFormula varchar(255), ChangeSign smallint NOT NULL DEFAULT 0, ShowPosNumber smallint NOT NULL DEFAULT 0,
+  Bold smallint NOT NULL DEFAULT 0, Italic smallint NOT NULL DEFAULT 0, Underline smallint NOT NULL DEFAULT 0, BottomLine smallint NOT NULL DEFAULT 0,
+  TopLine smallint NOT NULL DEFAULT 0, ShowPos smallint NOT NULL DEFAULT -1, Color varchar(20), ColorNegativeValues varchar(20),
+  PRIMARY KEY (SchemaID, PosID));
+-- 094: the manual values of a schema's positions (copied with a copied schema, issue 27).
+CREATE TABLE IF NOT EXISTS tdLiquidityManualValues (SchemaID integer, PosID integer, Value numeric(19,4) NOT NULL DEFAULT 0, Date timestamp,
+  Description varchar(255));
 CREATE TABLE IF NOT EXISTS tdLiquidityMethods (MethodID integer PRIMARY KEY, MethodDescription varchar(255), Edition varchar(255),
   BusinessTask varchar(255), BusinessTaskFullName varchar(255));
 CREATE TABLE IF NOT EXISTS tdLiquidityCalculations (CalcID integer PRIMARY KEY, UserName varchar(50), CalcDescription varchar(255), SchemaID integer,

@@ -392,4 +392,44 @@ public class BaseDataSavesTests
         mRefused(oClientInfo, goSave("Dimensions", "", "<cboDimensionType>1</cboDimensionType>"), "Missing;DimensionName");
         mRefused(oClientInfo, goSave("OrderTexts", "", "<txtDivisionNr>1</txtDivisionNr>"), "Missing;TextDesc");
     }
+
+    // 094 Liquidity and ImportTemplates save their own tables (a name is needed), a copied schema
+    // takes its positions and manual values; a copied cost objective allocation the lines of its source.
+    [Fact]
+    public void LiquiditySchemaImportTemplateAndAllocationSaves()
+    {
+        var oClientInfo = goOwnIDs();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdLiquiditySchema", "tdImportTemplates", "tdCostObjectiveAllocationPos");
+        mTableDef("Base/Accounting/Liquidity/TableLiquiditySchema.xml", "SchemaDesc!");
+        mTableDef("accounting/Import/ImportBankRecords/ImportTemplate/tableFileDesign.xml", "TemplateName!", "Seperator");
+        DataMethods2.glDBDelete(oClientInfo, "tdLiquidityManualValues", "SchemaID IN (SELECT SchemaID FROM tdLiquiditySchema WHERE SchemaDesc LIKE 'Plan 27%')");
+        DataMethods2.glDBDelete(oClientInfo, "tdLiquiditySchemaPos", "SchemaID IN (SELECT SchemaID FROM tdLiquiditySchema WHERE SchemaDesc LIKE 'Plan 27%')");
+        DataMethods2.glDBDelete(oClientInfo, "tdLiquiditySchema", "SchemaDesc LIKE 'Plan 27%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdImportTemplates", "TemplateName LIKE 'Bank 27%'");
+        foreach (string sNo in new[] { "A", "B" })
+        {
+            string sSchema = gsSaved(oClientInfo, goSave("LiquiditySchemas", "", "<txtSchemaDesc>Plan 27 " + sNo + "</txtSchemaDesc>"));
+            Assert.Equal("ADM", DataMethods.gsGetDBValue(oClientInfo, "CreationUser", "tdLiquiditySchema", "SchemaID=" + sSchema));
+            string sTemplate = gsSaved(oClientInfo, goSave("BankImportTemplates", "", "<txtTemplateName>Bank 27 " + sNo + "</txtTemplateName><txtSeperator>;</txtSeperator>"));
+            Assert.Equal(";", DataMethods.gsGetDBValue(oClientInfo, "Seperator", "tdImportTemplates", "TemplateID=" + sTemplate));
+        }
+        string sA = DataMethods.gsGetDBValue(oClientInfo, "SchemaID", "tdLiquiditySchema", "SchemaDesc='Plan 27 A'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdLiquiditySchemaPos (PosID, SchemaID, PosIndex, PosDescription) VALUES (1, " + sA + ", 1, 'Bank'), (2, " + sA + ", 2, 'Kasse')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdLiquidityManualValues (SchemaID, PosID, Value, Description) VALUES (" + sA + ", 2, 500, 'Bestand')");
+        var oCopy = goSave("LiquiditySchemas", "", "<txtSchemaDesc>Plan 27 C</txtSchemaDesc>");
+        oCopy.sCopySourceID = sA;
+        string sC = gsSaved(oClientInfo, oCopy);
+        Assert.Equal("Kasse", DataMethods.gsGetDBValue(oClientInfo, "PosDescription", "tdLiquiditySchemaPos", "SchemaID=" + sC + " AND PosID=2"));
+        Assert.Equal(500m, DataMethods.gcGetDBValue(oClientInfo, "Value", "tdLiquidityManualValues", "SchemaID=" + sC + " AND PosID=2", 0m));
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("LiquiditySchemas", sA, "<txtSchemaDesc>Plan 27 A2</txtSchemaDesc>", "<DlgParams><txtSchemaDesc>Plan 27 A</txtSchemaDesc></DlgParams>")));
+        Assert.Equal("Plan 27 A2", DataMethods.gsGetDBValue(oClientInfo, "SchemaDesc", "tdLiquiditySchema", "SchemaID=" + sA));
+        mRefused(oClientInfo, goSave("LiquiditySchemas", "", "<txtSchemaDesc></txtSchemaDesc>"), "Missing;SchemaDesc");
+        mRefused(oClientInfo, goSave("BankImportTemplates", "", "<txtSeperator>;</txtSeperator>"), "Missing;TemplateName");
+
+        DataMethods2.glDBDelete(oClientInfo, "tdCostObjectiveAllocationPos", "AllocationID IN (2700001, 2700002)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdCostObjectiveAllocationPos (PosID, AllocationID, CostID, PosValue) VALUES (2700001, 2700001, 11, 60), (2700002, 2700001, 12, 40)");
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, new BaseUpdateInfo { sEditName = "CostObjectiveAllocations", sCopySourceID = "2700001", sNewRecordID = "2700002", sXmlNewValues = "<Values/>" }));
+        Assert.Equal(40m, DataMethods.gcGetDBValue(oClientInfo, "PosValue", "tdCostObjectiveAllocationPos", "AllocationID=2700002 AND CostID=12", 0m));
+        Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdCostObjectiveAllocationPos", "AllocationID=2700002"));
+    }
 }
