@@ -1527,7 +1527,8 @@ CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY,
 CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
 -- 101 (issue 27): a price or discount list's type (0 normal, else an action list), the list it
 -- is based on and its action list; discount matrices likewise; the price and discount matrices of
--- product and customer price groups; delivery export formats and their columns.
+-- product and customer price groups; delivery export formats and their columns; the orders a
+-- contract creates (copied with a copied contract).
 ALTER TABLE tdPriceLists ADD COLUMN IF NOT EXISTS PriceListType integer NOT NULL DEFAULT 0;
 ALTER TABLE tdDiscountLists ADD COLUMN IF NOT EXISTS DiscountListType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BaseDiscountList integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS ActionDiscountList integer;
@@ -1541,6 +1542,8 @@ CREATE TABLE IF NOT EXISTS tdDiscountMatrix (MatrixID integer PRIMARY KEY, Price
   Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0, MainMatrixID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdDeliveryExports (FormatName varchar(100) PRIMARY KEY, FormatDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdDeliveryExportColumns (FormatName varchar(100), PosIndex integer NOT NULL DEFAULT 0, ColName varchar(100));
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractOrders (ContractOrderID integer PRIMARY KEY, ContractID integer, OrderType integer NOT NULL DEFAULT 0,
+  PrintQuantity integer NOT NULL DEFAULT 0, ContractTermID integer NOT NULL DEFAULT 0, BatchPrint smallint NOT NULL DEFAULT 0, DueDateFirst smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCollectiveInvoiceTypes (InvoiceName varchar(50) PRIMARY KEY, InvoiceDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdBankData (BankDataID integer PRIMARY KEY, CustomerID integer, BankIBAN varchar(34), BankBIC varchar(11),
   SEPAMandat varchar(50), SEPADate timestamp);

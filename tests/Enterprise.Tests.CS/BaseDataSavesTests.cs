@@ -432,4 +432,34 @@ public class BaseDataSavesTests
         Assert.Equal(40m, DataMethods.gcGetDBValue(oClientInfo, "PosValue", "tdCostObjectiveAllocationPos", "AllocationID=2700002 AND CostID=12", 0m));
         Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdCostObjectiveAllocationPos", "AllocationID=2700002"));
     }
+
+    // 101 LinkedContract: a contract linked to itself is refused, a copied one takes the orders
+    // of its source; 097 DataViewTables: a data view saved under a new name (General) takes the
+    // fields of the view it was made from.
+    [Fact]
+    public void CopiedContractsAndDataViewsTakeTheirSourcesRows()
+    {
+        var oClientInfo = goOwnIDs();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdSalesOrderContractOrders");
+        mTableDef("system/dataviews/table.xml", "DataViewName!", "DataViewDesc", "TableName", "PrimaryKeyName");
+        DataMethods2.glDBDelete(oClientInfo, "tdSalesOrderContractOrders", "ContractID BETWEEN 2700001 AND 2700003");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSalesOrderContractOrders (ContractOrderID, ContractID, OrderType, PrintQuantity) VALUES (2700001, 2700001, 2, 3)");
+        foreach (string sNew in new[] { "2700002", "2700003" })
+        {
+            Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, new BaseUpdateInfo { sEditName = "SalesOrderContracts", sCopySourceID = "2700001", sNewRecordID = sNew,
+                sXmlNewValues = "<DlgParams/>" }), oClientInfo.oErrors.sErrText());
+            Assert.Equal(3, DataMethods.glGetDBValue(oClientInfo, "PrintQuantity", "tdSalesOrderContractOrders", "ContractID=" + sNew + " AND OrderType=2"));
+        }
+        mRefused(oClientInfo, goSave("SalesOrderContracts", "2700002", "<txtLinkedContractID>2700002</txtLinkedContractID>"), "mit sich selbst");
+
+        foreach (string sName in new[] { "CurrentMonth27a", "CurrentMonth27b" })
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tsDataViewFields", "DataViewName='" + sName + "'");
+            DataMethods2.glDBDelete(oClientInfo, "tsDataViewTables", "DataViewName='" + sName + "'");
+            Assert.Equal(sName, gsSaved(oClientInfo, goSave("DataViewTables", "", "<txtDataViewName>" + sName + "</txtDataViewName><txtTableName>tsDataViewTemp</txtTableName>" +
+                "<txtPrimaryKeyName>TempID</txtPrimaryKeyName><txtOrigDataViewName>CurrentMonth</txtOrigDataViewName>")));
+            Assert.Equal("Tag im Monat", DataMethods.gsGetDBValue(oClientInfo, "FieldDesc", "tsDataViewFields", "DataViewName='" + sName + "' AND FieldName='ViewOrder'"));
+        }
+        mRefused(oClientInfo, goSave("DataViewTables", "", "<txtTableName>tsDataViewTemp</txtTableName>"), "Missing;DataViewName");
+    }
 }
