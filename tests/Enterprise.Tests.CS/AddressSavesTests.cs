@@ -189,6 +189,32 @@ public class AddressSavesTests
         oClientInfo.oErrors.bClear();
         DataMethods2.glDBDelete(oClientInfo, "tdContacts", "AddressID=12212");
     }
+
+    // 097 WebShopCustomers, the customer dialog's web shop page: a ticked customer becomes a
+    // customer of the shop with his e-mail (which its template requires), an unticked one is
+    // taken out again.
+    [Fact]
+    public void WebShopPageMakesCustomersShopCustomersAndTakesThemOut()
+    {
+        var oClientInfo = goSession();
+        string sFile = Path.Combine(gsAppPath(), "ie50", "base", "Webshop", "WebShopCustomers", "tableWebShopCustomers.xml");
+        Directory.CreateDirectory(Path.GetDirectoryName(sFile));
+        File.WriteAllText(sFile, "<Table><WebShopEMail><DBTYPE>0</DBTYPE><REQUIRED>1</REQUIRED></WebShopEMail></Table>");
+        DataMethods2.glDBDelete(oClientInfo, "tdWebShopCustomers", "CustomerID IN (12211, 12212, 12213)");
+        BaseUpdateInfo Page(string sCustomer, string sOrig, string sValues) => new BaseUpdateInfo { sEditName = "BaseCustomers", lPageIndex = 1, sAppPath = gsAppPath(),
+            sRecordID = sCustomer, sXmlOrigValues = "<DlgParams>" + sOrig + "</DlgParams>", sXmlNewValues = "<DlgParams>" + sValues + "</DlgParams>" };
+        foreach (string sCustomer in new[] { "12211", "12212" })
+            Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, Page(sCustomer, "<chkWebShopCustomerID>0</chkWebShopCustomerID>",
+                "<chkWebShopCustomerID>-1</chkWebShopCustomerID><txtWebShopEMail>k" + sCustomer + "@example.org</txtWebShopEMail>")), oClientInfo.oErrors.sErrText());
+        Assert.Equal("k12212@example.org", DataMethods.gsGetDBValue(oClientInfo, "WebShopEMail", "tdWebShopCustomers", "CustomerID=12212 AND WebShopID=1"));
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, Page("12211", "<chkWebShopCustomerID>-1</chkWebShopCustomerID>", "<chkWebShopCustomerID>0</chkWebShopCustomerID>")));
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdWebShopCustomers", "CustomerID=12211"));
+        oClientInfo.oErrors.bClear();
+        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, Page("12213", "<chkWebShopCustomerID>0</chkWebShopCustomerID>", "<chkWebShopCustomerID>-1</chkWebShopCustomerID>")));
+        Assert.Contains("Missing;WebShopEMail", oClientInfo.oErrors.sErrText());
+        oClientInfo.oErrors.bClear();
+        DataMethods2.glDBDelete(oClientInfo, "tdWebShopCustomers", "CustomerID IN (12211, 12212, 12213)");
+    }
 }
 
 // The IDs that the saves of issue 27's tests draw (RecordID) come from 2750000 on, apart from the
