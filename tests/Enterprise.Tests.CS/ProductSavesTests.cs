@@ -80,4 +80,49 @@ public class ProductSavesTests
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", 0);
         DataMethods2.glDBDelete(oClientInfo, "tdProductVariants", "VariantID=2700001");
     }
+
+    // 097 WebShopProducts and WebShopDocuments, the product dialog's web shop page: a ticked product goes into the shop
+    // with its direct name and description, an unticked one leaves it; a direct name must be
+    // well formed and free.
+    [Fact]
+    public void WebShopPagePutsProductsIntoTheShopWithAFreeDirectName()
+    {
+        var oClientInfo = goSession();
+        string sFile = Path.Combine(gsAppPath(), "ie50", "base", "Webshop", "WebShopProducts", "tableWebShopProducts.xml");
+        Directory.CreateDirectory(Path.GetDirectoryName(sFile));
+        File.WriteAllText(sFile, "<Table><DirectCallName><DBTYPE>0</DBTYPE></DirectCallName></Table>");
+        DataMethods2.glDBDelete(oClientInfo, "tdWebShopProductDesc", "ProductID IN (2700001, 2700002)");
+        DataMethods2.glDBDelete(oClientInfo, "tdWebShopProducts", "ProductID IN (2700001, 2700002)");
+        BaseUpdateInfo Page(string sProduct, string sOrig, string sValues) => new BaseUpdateInfo { sEditName = "BaseProducts", lPageIndex = 3, sAppPath = gsAppPath(),
+            sRecordID = sProduct, sXmlOrigValues = "<DlgParams>" + sOrig + "</DlgParams>", sXmlNewValues = "<DlgParams>" + sValues + "</DlgParams>" };
+        foreach (string sProduct in new[] { "2700001", "2700002" })
+            Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, Page(sProduct, "", "<chkWebShopProductID>-1</chkWebShopProductID>" +
+                "<txtDirectCallName>artikel-" + sProduct + "</txtDirectCallName><txtWebDescription>Artikel " + sProduct + "</txtWebDescription>")), oClientInfo.oErrors.sErrText());
+        Assert.Equal("artikel-2700002", DataMethods.gsGetDBValue(oClientInfo, "DirectCallName", "tdWebShopProducts", "ProductID=2700002"));
+        Assert.Equal("Artikel 2700001", DataMethods.gsGetDBValue(oClientInfo, "WebDescription", "tdWebShopProductDesc", "ProductID=2700001 AND Language='D'"));
+
+        // Its documents page (WebShopDocuments) lists the shop's pictures; one only goes to eBay.
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, Page("2700002", "<chkWebShopProductID>-1</chkWebShopProductID>", "<chkWebShopProductID>-1</chkWebShopProductID>" +
+            "<txtXmlMasterPage2><DlgParams><Doc><ID>2700001</ID><cboMaster>1</cboMaster><cboebay>1</cboebay></Doc><Doc><ID>2700002</ID><cboDetail>1</cboDetail><cboebay>1</cboebay></Doc>" +
+            "</DlgParams></txtXmlMasterPage2>")), oClientInfo.oErrors.sErrText());
+        Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdWebShopProductDocuments", "ProductID=2700002 AND WebShopID=1"));
+        Assert.Equal(1, DataMethods.glGetDBValue(oClientInfo, "SUM(ebay)", "tdWebShopProductDocuments", "ProductID=2700002"));
+        Assert.Equal(1, DataMethods.glGetDBValue(oClientInfo, "Detail", "tdWebShopProductDocuments", "ProductID=2700002 AND DocumentID=2700002"));
+
+        oClientInfo.oErrors.bClear();
+        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, Page("2700002", "<chkWebShopProductID>-1</chkWebShopProductID>",
+            "<chkWebShopProductID>-1</chkWebShopProductID><txtDirectCallName>artikel-2700001</txtDirectCallName>")));
+        Assert.Contains("artikel-2700001", oClientInfo.oErrors.sErrText());
+        oClientInfo.oErrors.bClear();
+        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, Page("2700002", "<chkWebShopProductID>-1</chkWebShopProductID>",
+            "<chkWebShopProductID>-1</chkWebShopProductID><txtDirectCallName>Artikel 2</txtDirectCallName>")));
+        Assert.Contains("Direktnamen", oClientInfo.oErrors.sErrText());
+        oClientInfo.oErrors.bClear();
+
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, Page("2700001", "<chkWebShopProductID>-1</chkWebShopProductID>", "<chkWebShopProductID>0</chkWebShopProductID>")));
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "ProductID", "tdWebShopProducts", "ProductID=2700001"));
+        DataMethods2.glDBDelete(oClientInfo, "tdWebShopProductDocuments", "ProductID IN (2700001, 2700002)");
+        DataMethods2.glDBDelete(oClientInfo, "tdWebShopProductDesc", "ProductID IN (2700001, 2700002)");
+        DataMethods2.glDBDelete(oClientInfo, "tdWebShopProducts", "ProductID IN (2700001, 2700002)");
+    }
 }
