@@ -3530,6 +3530,12 @@ CREATE TABLE IF NOT EXISTS tdSCProductProfiles (ProductProfileID integer PRIMARY
   PriceListID integer NOT NULL DEFAULT 0, LanguageID varchar(10));
 CREATE TABLE IF NOT EXISTS tdSCProductProfileProperties (ProductProfileID integer NOT NULL, PropertyName varchar(100) NOT NULL, PropertyValue varchar(500),
   PRIMARY KEY (ProductProfileID, PropertyName));
+-- 097 (issue 27): a profile's field assignments (copied with a copied profile, SCProductProfiles) and its name.
+ALTER TABLE tdSCProductProfiles ADD COLUMN IF NOT EXISTS ProfileDesc varchar(255);
+CREATE TABLE IF NOT EXISTS tdSCProductProfileFieldAssignments (ProductProfileFieldAssignmentID integer PRIMARY KEY, ProductProfileID integer,
+  FieldID integer NOT NULL DEFAULT 0, MaxFieldLength integer NOT NULL DEFAULT 0, Decimals integer NOT NULL DEFAULT 0, Param1Name varchar(100),
+  Param1Value varchar(255), Param2Name varchar(100), Param2Value varchar(255), Param3Name varchar(100), Param3Value varchar(255), Param4Name varchar(100),
+  Param4Value varchar(255), FixText varchar(255), ShopTypeFieldID integer NOT NULL DEFAULT 0, ShopFieldName varchar(100), ValueMapping integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSCProductProfileFieldMappings (ProductProfileID integer NOT NULL, ShopField varchar(100), ProductField varchar(100));
 CREATE TABLE IF NOT EXISTS tdSCProducts (SCProductID integer PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0,
   VariantID integer NOT NULL DEFAULT 0, ShopProductID varchar(50), SyncDate timestamp);

@@ -462,4 +462,30 @@ public class BaseDataSavesTests
         }
         mRefused(oClientInfo, goSave("DataViewTables", "", "<txtTableName>tsDataViewTemp</txtTableName>"), "Missing;DataViewName");
     }
+
+    // 097 SCProductProfiles after the General save: a copied shop product profile takes the field
+    // assignments and properties of its source.
+    [Fact]
+    public void CopiedShopProductProfilesTakeTheirSourcesAssignmentsAndProperties()
+    {
+        var oClientInfo = goOwnIDs();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdSCProductProfiles", "tdSCProductProfileFieldAssignments");
+        mTableDef("shopconnector/productprofiles/table.xml", "ProfileDesc!", "ShopID#");
+        DataMethods2.glDBDelete(oClientInfo, "tdSCProductProfileFieldAssignments", "ProductProfileID IN (SELECT ProductProfileID FROM tdSCProductProfiles WHERE ProfileDesc LIKE 'Profil 27%')");
+        DataMethods2.glDBDelete(oClientInfo, "tdSCProductProfileProperties", "ProductProfileID IN (SELECT ProductProfileID FROM tdSCProductProfiles WHERE ProfileDesc LIKE 'Profil 27%')");
+        DataMethods2.glDBDelete(oClientInfo, "tdSCProductProfiles", "ProfileDesc LIKE 'Profil 27%'");
+        string sSource = gsSaved(oClientInfo, goSave("SCProductProfiles", "", "<txtProfileDesc>Profil 27 Quelle</txtProfileDesc>"));
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCProductProfileFieldAssignments (ProductProfileFieldAssignmentID, ProductProfileID, FieldID, MaxFieldLength, ShopFieldName) " +
+            "VALUES (2700001, " + sSource + ", 5, 80, 'name')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCProductProfileProperties (ProductProfileID, PropertyName, PropertyValue) VALUES (" + sSource + ", 'Tax', '19')");
+        foreach (string sNo in new[] { "1", "2" })
+        {
+            var oCopy = goSave("SCProductProfiles", "", "<txtProfileDesc>Profil 27 " + sNo + "</txtProfileDesc>");
+            oCopy.sCopySourceID = sSource;
+            string sCopy = gsSaved(oClientInfo, oCopy);
+            Assert.Equal(80, DataMethods.glGetDBValue(oClientInfo, "MaxFieldLength", "tdSCProductProfileFieldAssignments", "ProductProfileID=" + sCopy + " AND ShopFieldName='name'"));
+            Assert.Equal("19", DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdSCProductProfileProperties", "ProductProfileID=" + sCopy + " AND PropertyName='Tax'"));
+        }
+        mRefused(oClientInfo, goSave("SCProductProfiles", "", "<txtShopID>1</txtShopID>"), "Missing;ProfileDesc");
+    }
 }
