@@ -87,7 +87,8 @@ CREATE TABLE tsErrorLog (
   CallStack    text
 );
 
-CREATE TABLE tsTempGeneral (UserInitials varchar(50), TempType varchar(50), MainID integer);
+CREATE TABLE tsTempGeneral (UserInitials varchar(50), TempType varchar(50), MainID integer, ID1 integer, ID2 integer, Date1 timestamp,
+  Desc1 varchar(255), Desc2 varchar(255), Desc3 varchar(255));
 
 CREATE TABLE tsClientLogoffEvents (
   EventIndex           integer PRIMARY KEY,
@@ -363,6 +364,9 @@ CREATE TABLE tdMailContents (ContentID integer PRIMARY KEY, PrivateDocID integer
 -- What deleting a document clears besides its own rows.
 CREATE TABLE IF NOT EXISTS tdWebShopProductDocuments (ProductID integer, DocumentID integer, PRIMARY KEY (ProductID, DocumentID));
 CREATE TABLE IF NOT EXISTS tdProductCatalogs (CatalogID integer PRIMARY KEY);
+-- 097 (issue 27): a catalog's direct name, also per language, which WPProductCatalogs keeps unique.
+ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS DirectCallName varchar(255);
+CREATE TABLE IF NOT EXISTS tdProductCatalogDesc (CatalogID integer, LanguageID varchar(10), DirectCallName varchar(255), PRIMARY KEY (CatalogID, LanguageID));
 ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS DocumentIDLarge integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DocumentIDSmall integer NOT NULL DEFAULT 0;
 
 -- The handler that back-fills document sizes when a workplace starts, and the server process
@@ -394,7 +398,16 @@ CREATE TABLE tdWarehouses (
   WarehouseDesc  varchar(100),
   WarehouseGroup varchar(100),
   ParentID       integer NOT NULL DEFAULT 0,
-  MainParentID   integer
+  MainParentID   integer,
+  ShortDesc      varchar(50),
+  DimensionID    integer NOT NULL DEFAULT 0,
+  DimensionNumber integer NOT NULL DEFAULT 0,
+  WarehouseDeviceType integer NOT NULL DEFAULT 0,
+  TemplateID     integer NOT NULL DEFAULT 0,
+  CreationDate   timestamp,
+  CreationUser   varchar(50),
+  ChangeDate     timestamp,
+  ChangeUser     varchar(50)
 );
 CREATE TABLE tdWarehouseGroups (WarehouseGroupName varchar(100) PRIMARY KEY, WarehouseGroupTree varchar(255));
 CREATE TABLE tdWarehouseDivisions (WarehouseID integer, DivisionID integer, PRIMARY KEY (WarehouseID, DivisionID));
@@ -404,7 +417,8 @@ CREATE TABLE tdProducts (
   ProductNumber  varchar(100),
   ProductGroup   varchar(100),
   MainSupplier   integer NOT NULL DEFAULT 0,
-  ManufacturerID integer NOT NULL DEFAULT 0
+  ManufacturerID integer NOT NULL DEFAULT 0,
+  ProductionUnit varchar(50)
 );
 CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255));
 
@@ -655,9 +669,9 @@ CREATE TABLE tdWebShopProductInvalidDirectName (
   DeletedProductMatchcode varchar(100)
 );
 
-INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType) VALUES
-  ('Addresses', 1000, 'tdAddresses', 'AddressID', 1), ('Customers', 1100, 'tdCustomers', 'CustomerID', 1),
-  ('Products', 2000, 'tdProducts', 'ProductID', 1)
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, UniqueField) VALUES
+  ('Addresses', 1000, 'tdAddresses', 'AddressID', 1, NULL), ('Customers', 1100, 'tdCustomers', 'CustomerID', 1, NULL),
+  ('Products', 2000, 'tdProducts', 'ProductID', 1, 'ProductNumber')
 ON CONFLICT (EntityName) DO NOTHING;
 INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DescriptionField) VALUES
   ('ProductGroups', 2100, 'tdProductGroups', 'ProductGroupName', 0, 'ProductGroupName')
@@ -679,7 +693,7 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
 -- dimensions, its variants and the dimension values of each variant
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE tdDimensionTypes (DimensionTypeID integer PRIMARY KEY, DimensionTypeDesc varchar(100), IsCharge smallint NOT NULL DEFAULT 0, IsSerialNumber smallint NOT NULL DEFAULT 0);
-CREATE TABLE tdDimensions (DimensionID integer PRIMARY KEY, DimensionName varchar(100), DimensionType integer NOT NULL DEFAULT 0, Mandetory smallint NOT NULL DEFAULT -1, OrderIndex integer NOT NULL DEFAULT 0);
+CREATE TABLE tdDimensions (DimensionID integer PRIMARY KEY, DimensionName varchar(100), DimensionDesc varchar(255), DimensionType integer NOT NULL DEFAULT 0, Mandetory smallint NOT NULL DEFAULT -1, OrderIndex integer NOT NULL DEFAULT 0);
 CREATE TABLE tdDimensionValues (ValueID integer PRIMARY KEY, DimensionID integer, ValueDesc varchar(255), OrderIndex integer NOT NULL DEFAULT 0);
 CREATE TABLE tdCharges (ChargeID integer PRIMARY KEY, ChargeNumber varchar(100), ProductID integer);
 CREATE TABLE tdProductDimensions (
@@ -729,6 +743,9 @@ INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords)
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('Assets', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_UniqueNumberValidation'),
   ('Assets', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_AccrualDataValidation');
+-- The depreciation variants that the variant checks read (issue 27).
+CREATE TABLE IF NOT EXISTS tdAssetAccrualVariants (AssetAccrualVariantID integer PRIMARY KEY, AssetAccrualVariantName varchar(100),
+  AccrualType integer NOT NULL DEFAULT 0, BookingInterval integer NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- Accounting (issue 13): 086 Balance, 053 Cost, 057 PaymentSEPA, 109 Konfipay. Periods and user
@@ -1000,6 +1017,155 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosAlternativeTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(100), DefaultType smallint NOT NULL DEFAULT 0);
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('SalesAlternativePosTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.SalesAlternativePosTypes');
+-- The other save plug-ins of 021, 094-101 (issue 27), each on the page of its dialog. A plug-in
+-- that works on the record the page saved (sNewRecordID) follows the General save of its table.
+-- 094: liquidity schemas (their positions: 055) and the lines of cost objective allocations.
+CREATE TABLE IF NOT EXISTS tdLiquiditySchema (SchemaID integer PRIMARY KEY, SchemaDesc varchar(255), CreationDate timestamp, CreationUser varchar(50),
+  ChangeDate timestamp, ChangeUser varchar(50));
+CREATE TABLE IF NOT EXISTS tdCostObjectiveAllocationPos (PosID integer PRIMARY KEY, AllocationID integer, CostID integer, PosValue numeric(19,4));
+-- 098: the languages of users and their internal numbers; the accounts' sub-account and posting
+-- columns that 094's checks read.
+CREATE TABLE IF NOT EXISTS tdUserLanguages (LanguageID varchar(10) PRIMARY KEY, LanguageDesc varchar(100), LanguageInternalID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdImpersonalAccounts (AccountID integer PRIMARY KEY, AccountNumber varchar(20), AccountDesc varchar(100));
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS DirectPosting smallint NOT NULL DEFAULT -1, ADD COLUMN IF NOT EXISTS IsSubAccount smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS MainAccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 0;
+-- The descriptions of table columns that messages name (158 Dictionary.gsGetDBFieldDescription).
+CREATE TABLE IF NOT EXISTS tsDBFieldDescriptions (TableName varchar(100), FieldName varchar(100), FieldDesc varchar(255), PRIMARY KEY (TableName, FieldName));
+INSERT INTO tsDBFieldDescriptions (TableName, FieldName, FieldDesc) VALUES ('tdReminderLevels', 'LevelNumber', 'Mahnstufe') ON CONFLICT DO NOTHING;
+-- 101: purchase order states beside the sales ones (their lock columns and the position texts'
+-- catalog columns where those tables are made).
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderStates (StateID integer PRIMARY KEY, StateDesc varchar(100), DefaultState smallint NOT NULL DEFAULT 0,
+  TransferAccounting smallint NOT NULL DEFAULT 0, TransformLock smallint NOT NULL DEFAULT 0);
+-- 095: whether a country's VAT ids are checked for their format (no row: checked).
+CREATE TABLE IF NOT EXISTS tdTaxEUCountries (CountryID varchar(10) PRIMARY KEY);
+ALTER TABLE tdTaxEUCountries ADD COLUMN IF NOT EXISTS CheckFormatVAT smallint NOT NULL DEFAULT -1;
+-- An entity's inactive flag, which a role's change of InActive carries to its address.
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS DBInActiveField varchar(100);
+-- The role rows the address dialogs write, with who created and changed them.
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
+  ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS EUVATCheckID varchar(100);
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierGroup varchar(50), ADD COLUMN IF NOT EXISTS CreationDate timestamp,
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+-- 095: an address dialog saves the address (ForeignAddress, whose edit name says the role) and
+-- hands its ID on (sNewParentID) to the save of the role's own row; its contacts page (the page
+-- of AddressesContacts.asp in tsBaseEditPages) saves the address's contacts.
+CREATE TABLE IF NOT EXISTS tsBaseEditPages (BaseEditName varchar(100), PageIndex integer NOT NULL DEFAULT 0, PageASP varchar(255), PRIMARY KEY (BaseEditName, PageIndex));
+INSERT INTO tsBaseEditPages (BaseEditName, PageIndex, PageASP) VALUES ('BaseAddresses', 1, 'Addresses/AddressesContacts.asp'),
+  ('BaseCustomers', 2, 'Addresses/AddressesContacts.asp'), ('BaseSuppliers', 1, 'Addresses/AddressesContacts.asp'),
+  ('BaseProspects', 1, 'Addresses/AddressesContacts.asp'), ('BaseRepresentatives', 1, 'Addresses/AddressesContacts.asp') ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES
+  ('BaseAddresses', 'Adressen', 'Addresses', -1), ('BaseCustomers', 'Kunden', 'Customers', -1), ('BaseSuppliers', 'Lieferanten', 'Suppliers', -1),
+  ('BaseProspects', 'Interessenten', 'Prospects', -1), ('BaseRepresentatives', 'Vertreter', 'Representatives', -1),
+  ('BaseEmployees', 'Mitarbeiter', 'Employees', -1), ('BaseCompetitors', 'Wettbewerber', 'Competitors', -1), ('BasePartners', 'Partner', 'Partners', -1),
+  ('BaseProducts', 'Artikel', 'Products', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('BaseAddresses', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseCustomers', 1, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopCustomers'),
+  ('BaseSuppliers', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseSuppliers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.SuppliersMain'),
+  ('BaseProspects', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseProspects', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Prospects'),
+  ('BaseRepresentatives', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseRepresentatives', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Representatives'),
+  ('BaseEmployees', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseEmployees', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Employees'),
+  ('BaseCompetitors', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseCompetitors', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.CompetitorsMain'),
+  ('BasePartners', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BasePartners', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Partners'),
+  ('BaseAddresses', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+  ('BaseCustomers', 2, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+  ('BaseSuppliers', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+  ('BaseProspects', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+  ('BaseRepresentatives', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+-- 100: the product dialog (page 0 the product; 1 valuation; 2 variants; 3 the web shop's data and
+-- documents).
+  ('BaseProducts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductMain'),
+  ('BaseProducts', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductValuation'),
+  ('BaseProducts', 2, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductVariants'),
+  ('BaseProducts', 3, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopProducts'),
+  ('BaseProducts', 3, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopDocuments'),
+-- 021, 094, 096-099, 101: plug-ins that save their own table or check before the save (below:
+-- a page saved by General, whose rows all name the page's table as General and ChangeLog read it).
+  ('ResourcePlannings', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Resources', 'dorrador.BusinessTasks.Base.Updates.Resources.Plannings'),
+  ('CostObjectiveAllocations', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.CostObjectiveAllocations'),
+  ('BankImportTemplates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImportTemplates'),
+  ('LiquiditySchemas', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.Liquidity'),
+  ('AssetAccrualVariants', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetAccrualVariants_RangeValidation'),
+  ('AssetAccrualVariants', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetAccrualVariants_TypeIntervalValidation'),
+  ('AssetBookingTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetBookingTypes_SystemTypeValidation'),
+  ('Documents', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Documents'),
+  ('ReminderLevels', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.ReminderLevels'),
+  ('SCShops', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SCShops'),
+  ('PublicAppointmentProposals', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.PublicAppointmentProposals'),
+  ('SalesContacts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.SalesContacts'),
+  ('TargetGroups', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.TargetGroups'),
+  ('BasePurchaseOrderStates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.OrderStates'),
+  ('BaseSalesOrderStates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.OrderStates'),
+  ('PosTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PosTexts'),
+  ('ThresholdPriceLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.ThresholdPriceLists'),
+  ('SalesOrderContracts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.LinkedContract')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES
+  ('ImpersonalAccounts', 'Sachkonten', 'ImpersonalAccounts', -1), ('DataViewTables', 'Datensichten', 'DataViewTables', -1),
+  ('Dimensions', 'Dimensionen', 'Dimensions', -1), ('KnowledgeBase', 'Wissensdatenbank', 'KnowledgeBase', -1),
+  ('MailFolders', 'Postfächer', 'MailFolders', -1), ('OrderTexts', 'Belegtexte', 'OrderTexts', -1),
+  ('SCProductProfiles', 'Artikelprofile', 'SCProductProfiles', -1), ('WPProductCatalogs', 'Artikelkataloge', 'WPProductCatalogs', -1),
+  ('WPTexts', 'Texte', 'WPTexts', -1), ('Warehouses', 'Lager', 'Warehouses', -1), ('Divisions', 'Betriebsstätten', 'Divisions', -1),
+  ('MailTemplates', 'Mailvorlagen', 'MailTemplates', -1), ('DeliveryExports', 'Lieferexporte', 'DeliveryExports', -1),
+  ('DiscountLists', 'Rabattlisten', 'DiscountLists', -1), ('PriceLists', 'Preislisten', 'PriceLists', -1),
+  ('DiscountMatrixMain', 'Rabattmatrizen', 'DiscountMatrixMain', -1), ('PriceGroupsCustomers', 'Kundenpreisgruppen', 'PriceGroupsCustomers', -1),
+  ('PriceGroupsProducts', 'Artikelpreisgruppen', 'PriceGroupsProducts', -1), ('UserLanguages', 'Sprachen', 'UserLanguages', -1)
+ON CONFLICT DO NOTHING;
+-- The customer page ends with the change log of the customer (098 ChangeLog: the fields of the
+-- page's template, for the entity of its tsBaseEdit row).
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate) VALUES
+  ('BaseCustomers', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress', 'base/addresses/tablecustomers.xml'),
+  ('BaseCustomers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.CustomersMain', 'base/addresses/tablecustomers.xml'),
+  ('BaseCustomers', 0, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.ChangeLog', 'base/addresses/tablecustomers.xml')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('ImpersonalAccounts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImpersonalAccountsUpdate', 'accounting/impersonalaccounts/table.xml', 'tdImpersonalAccounts', 'AccountID', 1, 1),
+  ('ImpersonalAccounts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'accounting/impersonalaccounts/table.xml', 'tdImpersonalAccounts', 'AccountID', 1, 1),
+  ('ImpersonalAccounts', 0, 3, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImpersonalAccountsUpdate2', 'accounting/impersonalaccounts/table.xml', 'tdImpersonalAccounts', 'AccountID', 1, 1),
+  ('DataViewTables', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'system/dataviews/table.xml', 'tsDataViewTables', 'DataViewName', 0, 0),
+  ('DataViewTables', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.DataViewTables', 'system/dataviews/table.xml', 'tsDataViewTables', 'DataViewName', 0, 0),
+  ('Dimensions', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'stock/dimensions/table.xml', 'tdDimensions', 'DimensionID', 1, 1),
+  ('Dimensions', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Dimensions', 'stock/dimensions/table.xml', 'tdDimensions', 'DimensionID', 1, 1),
+  ('KnowledgeBase', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/knowledgebase/table.xml', 'tdKnowledgeBase', 'KnowledgeBaseID', 1, 1),
+  ('KnowledgeBase', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.KnowledgeBaseEntry', 'crm/knowledgebase/table.xml', 'tdKnowledgeBase', 'KnowledgeBaseID', 1, 1),
+  ('MailFolders', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'mail/folders/table.xml', 'tdMailFolders', 'MailFolderID', 1, 1),
+  ('MailFolders', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.MailFolder', 'mail/folders/table.xml', 'tdMailFolders', 'MailFolderID', 1, 1),
+  ('OrderTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/ordertexts/table.xml', 'tdOrderTexts', 'TextID', 1, 1),
+  ('OrderTexts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.OrderTexts', 'sales/ordertexts/table.xml', 'tdOrderTexts', 'TextID', 1, 1),
+  ('SCProductProfiles', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'shopconnector/productprofiles/table.xml', 'tdSCProductProfiles', 'ProductProfileID', 1, 1),
+  ('SCProductProfiles', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SCProductProfiles', 'shopconnector/productprofiles/table.xml', 'tdSCProductProfiles', 'ProductProfileID', 1, 1),
+  ('WPProductCatalogs', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'webportal/productcatalogs/table.xml', 'tdProductCatalogs', 'CatalogID', 1, 1),
+  ('WPProductCatalogs', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WPProductCatalogs', 'webportal/productcatalogs/table.xml', 'tdProductCatalogs', 'CatalogID', 1, 1),
+  ('WPTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'webportal/texts/table.xml', 'tdWPTexts', 'TextID', 1, 1),
+  ('WPTexts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WPTexts', 'webportal/texts/table.xml', 'tdWPTexts', 'TextID', 1, 1),
+  ('Warehouses', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'stock/warehouses/table.xml', 'tdWarehouses', 'WarehouseID', 1, 1),
+  ('Warehouses', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Warehouses', 'stock/warehouses/table.xml', 'tdWarehouses', 'WarehouseID', 1, 1),
+  ('UserLanguages', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/userlanguages/table.xml', 'tdUserLanguages', 'LanguageID', 0, 0),
+  ('UserLanguages', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.UserLanguage', 'base/userlanguages/table.xml', 'tdUserLanguages', 'LanguageID', 0, 0),
+  ('Divisions', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/divisions/table.xml', 'tdDivisions', 'DivisionID', 1, 0),
+  ('Divisions', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.Divisions', 'base/divisions/table.xml', 'tdDivisions', 'DivisionID', 1, 0),
+  ('MailTemplates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/mailtemplates/table.xml', 'tdMailTemplates', 'MailTemplateID', 1, 1),
+  ('MailTemplates', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.MailTemplates', 'crm/mailtemplates/table.xml', 'tdMailTemplates', 'MailTemplateID', 1, 1),
+  ('DeliveryExports', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/deliveryexports/table.xml', 'tdDeliveryExports', 'FormatName', 0, 0),
+  ('DeliveryExports', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DeliveryExports', 'sales/deliveryexports/table.xml', 'tdDeliveryExports', 'FormatName', 0, 0),
+  ('DiscountLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/discountlists/table.xml', 'tdDiscountLists', 'DiscountListID', 1, 1),
+  ('DiscountLists', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DiscountLists', 'sales/discountlists/table.xml', 'tdDiscountLists', 'DiscountListID', 1, 1),
+  ('PriceLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/pricelists/table.xml', 'tdPriceLists', 'PriceListID', 1, 1),
+  ('PriceLists', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceLists', 'sales/pricelists/table.xml', 'tdPriceLists', 'PriceListID', 1, 1),
+  ('DiscountMatrixMain', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/discountmatrix/table.xml', 'tdDiscountMatrixMain', 'MainMatrixID', 1, 1),
+  ('DiscountMatrixMain', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DiscountMatrixMain', 'sales/discountmatrix/table.xml', 'tdDiscountMatrixMain', 'MainMatrixID', 1, 1),
+  ('PriceGroupsCustomers', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/pricegroupscustomers/table.xml', 'tdPriceGroupsCustomers', 'PriceGroupName', 0, 0),
+  ('PriceGroupsCustomers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceGroupsCustomers', 'sales/pricegroupscustomers/table.xml', 'tdPriceGroupsCustomers', 'PriceGroupName', 0, 0),
+  ('PriceGroupsProducts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/pricegroupsproducts/table.xml', 'tdPriceGroupsProducts', 'PriceGroupName', 0, 0),
+  ('PriceGroupsProducts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceGroupsProducts', 'sales/pricegroupsproducts/table.xml', 'tdPriceGroupsProducts', 'PriceGroupName', 0, 0),
+  ('ProductGroups', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.ProductGroups', 'base/productgroups/table.xml', 'tdProductGroups', 'ProductGroupName', 0, 0)
+ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 077 FrontendSystem.AspTools, 078 FrontendApp.AspUserCombo: the list views' saved settings,
@@ -1391,7 +1557,7 @@ CREATE TABLE IF NOT EXISTS tdLeads (LeadID integer PRIMARY KEY, AddressID intege
   RepresentativeID integer, TransferDate timestamp, MemoText text);
 CREATE TABLE IF NOT EXISTS tdLeadSources (SourceID integer PRIMARY KEY, SourceDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdLeadStates (StateID integer PRIMARY KEY, StateDesc varchar(100));
-CREATE TABLE IF NOT EXISTS tdCompetitors (CompetitorID integer PRIMARY KEY, AddressID integer);
+CREATE TABLE IF NOT EXISTS tdCompetitors (CompetitorID integer PRIMARY KEY, AddressID integer, CompetitorNumber varchar(50));
 CREATE TABLE IF NOT EXISTS tdLeadCompetitors (LeadID integer, CompetitorID integer);
 CREATE TABLE IF NOT EXISTS tdRepresentatives (RepresentativeID integer PRIMARY KEY, AddressID integer, InActive smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPartners (PartnerID integer PRIMARY KEY, AddressID integer);
@@ -1485,6 +1651,25 @@ CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceL
 CREATE TABLE IF NOT EXISTS tdDiscountLists (DiscountListID integer PRIMARY KEY, DiscountListDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY, ConditionDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
+-- 101 (issue 27): a price or discount list's type (0 normal, else an action list), the list it
+-- is based on and its action list; discount matrices likewise; the price and discount matrices of
+-- product and customer price groups; delivery export formats and their columns; the orders a
+-- contract creates (copied with a copied contract).
+ALTER TABLE tdPriceLists ADD COLUMN IF NOT EXISTS PriceListType integer NOT NULL DEFAULT 0;
+ALTER TABLE tdDiscountLists ADD COLUMN IF NOT EXISTS DiscountListType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BaseDiscountList integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ActionDiscountList integer;
+ALTER TABLE tdCustomerGroups ADD COLUMN IF NOT EXISTS PriceListID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DiscountListID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdDiscountMatrixMain (MainMatrixID integer PRIMARY KEY, MatrixDesc varchar(100), DiscountMatrixType integer NOT NULL DEFAULT 0,
+  BaseDiscountMatrix integer NOT NULL DEFAULT 0, ActionDiscountMatrix integer);
+CREATE TABLE IF NOT EXISTS tdPriceGroupsProducts (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdPriceMatrix (MatrixID integer PRIMARY KEY, PriceGroupProduct varchar(50), PriceGroupCustomer varchar(50),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDiscountMatrix (MatrixID integer PRIMARY KEY, PriceGroupProduct varchar(50), PriceGroupCustomer varchar(50),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0, MainMatrixID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDeliveryExports (FormatName varchar(100) PRIMARY KEY, FormatDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdDeliveryExportColumns (FormatName varchar(100), PosIndex integer NOT NULL DEFAULT 0, ColName varchar(100));
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractOrders (ContractOrderID integer PRIMARY KEY, ContractID integer, OrderType integer NOT NULL DEFAULT 0,
+  PrintQuantity integer NOT NULL DEFAULT 0, ContractTermID integer NOT NULL DEFAULT 0, BatchPrint smallint NOT NULL DEFAULT 0, DueDateFirst smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCollectiveInvoiceTypes (InvoiceName varchar(50) PRIMARY KEY, InvoiceDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdBankData (BankDataID integer PRIMARY KEY, CustomerID integer, BankIBAN varchar(34), BankBIC varchar(11),
   SEPAMandat varchar(50), SEPADate timestamp, BankAccountOwner varchar(100), SEPASequenceType integer NOT NULL DEFAULT 0,
@@ -1493,6 +1678,19 @@ CREATE TABLE IF NOT EXISTS tdAttributes (AttributeName varchar(100) PRIMARY KEY,
   FieldEntity integer NOT NULL DEFAULT 0, FieldEntityDescType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdAttributeTargets (AttributeName varchar(100), AttributeEntity integer);
 CREATE TABLE IF NOT EXISTS tdAttributeValues (EntityID integer, RecordID integer, PRIMARY KEY (EntityID, RecordID));
+-- 088 BusinessTasks.Base.Attributes: the list values of an attribute, its delete lock, the values
+-- of the older layout that the workplace start (UpdateAttributes, once: general property
+-- UpdateAttributes 2 marks it done) moves into tdAttributeValues; an attribute's delete
+-- (DeleteAttribute, before the EntityDelete of Attributes) drops its column.
+CREATE TABLE IF NOT EXISTS tdAttributesLists (AttributeName varchar(100), ListValue varchar(255));
+ALTER TABLE tdAttributes ADD COLUMN IF NOT EXISTS DeleteLock smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdAttributeValuesOld (EntityID integer, RecordID integer, AttributeName varchar(100), AttributeValue varchar(255),
+  UpdateState integer NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('Workplace', 'WorkplaceStart', 1, 88, 3, 'dorrador.BusinessTasks.Base.Attributes', 'dorrador.BusinessTasks.Base.Attributes.UpdateAttributes'),
+  ('EntityDelete', 'Attributes', 1, 1, 3, 'dorrador.BusinessTasks.Base.Attributes', 'dorrador.BusinessTasks.Base.Attributes.DeleteAttribute');
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType) VALUES ('Attributes', 8800, 'tdAttributes', 'AttributeName', 0)
+ON CONFLICT (EntityName) DO NOTHING;
 CREATE TABLE IF NOT EXISTS tsReportingSettings (SettingID integer PRIMARY KEY, ReportingSettingName varchar(255), UserName varchar(50));
 CREATE TABLE IF NOT EXISTS tsReportingSettingCols (SettingID integer, ColDesc varchar(255), ShowCol smallint NOT NULL DEFAULT 0);
 INSERT INTO tdCustomerGroups VALUES ('Handel', '01'), ('Fachhandel', '0101'), ('Industrie', '02') ON CONFLICT DO NOTHING;
@@ -1626,9 +1824,35 @@ INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, StockWithDrawalProce
 -- show the validity of each variant.
 ALTER TABLE tdDimensionValues ADD COLUMN IF NOT EXISTS IsExpired smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD COLUMN IF NOT EXISTS ValidTo timestamp;
+-- 100 (issue 27): the EAN numbers that a product's and a variant's save keep unique (CheckEAN).
+ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS EANNumber varchar(50);
+CREATE TABLE IF NOT EXISTS tdProductUnitVariants (VariantID integer, ProductID integer, Unit varchar(50), UnitEANNumber varchar(50));
+-- 097 (issue 27): a dimension value's picture (copied with a copied dimension), the document texts
+-- with their languages (OrderTexts), the knowledge base entries (question and reply memo), the
+-- customers and products of the web shop (pages of the customer and product dialogs).
+ALTER TABLE tdDimensionValues ADD COLUMN IF NOT EXISTS DocumentID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdOrderTexts (TextID integer PRIMARY KEY, TextDesc varchar(255), DivisionNr integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdOrderTextLanguages (TextID integer, Language varchar(10), TextContent text);
+CREATE TABLE IF NOT EXISTS tdKnowledgeBase (KnowledgeBaseID integer PRIMARY KEY, EntryDesc varchar(255), EntryQuestion text, EntryReply text);
+CREATE TABLE IF NOT EXISTS tdWebShopCustomers (CustomerID integer, WebShopID integer, WebShopEMail varchar(255), PRIMARY KEY (CustomerID, WebShopID));
+ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS LastSearchCache text;
+CREATE TABLE IF NOT EXISTS tdWebShopProductDesc (ProductID integer, Language varchar(10), WebDescription text);
+ALTER TABLE tdWebShopProductDocuments ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS PosID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Master integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Detail integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ShopImage integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ebay integer NOT NULL DEFAULT 0;
 -- 074 FrontendApp.ASPStockInfo: a product's own warehouse and the stock flag of its type.
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Warehouse integer NOT NULL DEFAULT 0;
 INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock) VALUES (0, 'Lagerartikel', -1);
+-- 074: the levels of a warehouse structure (DimensionID 1..10: name and short name of a level).
+ALTER TABLE tdWarehouseTypes ADD COLUMN IF NOT EXISTS MovementExclusion varchar(255);
+CREATE TABLE IF NOT EXISTS tdWarehouseDimensions (WarehouseID integer, DimensionID integer, DimensionDesc varchar(100), DimensionShortDesc varchar(50),
+  PRIMARY KEY (WarehouseID, DimensionID));
+-- 151: a warehouse is deleted with its locations below it after its EntityDelete (DeleteWarehouse),
+-- refused while a product, division, supplier, customer, stock, journal or open inventory names it.
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS DefaultWarehouse integer NOT NULL DEFAULT 0;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('EntityDelete', 'Warehouses', 2, 1, 3, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Stock.StockMain.DeleteWarehouse'),
+  ('EntityDelete', 'MainWarehouses', 2, 1, 3, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Stock.StockMain.DeleteWarehouse');
 -- 155: the days of journal a valuation averages over (0: all), and the recalculation of the
 -- products' valuations, a server process.
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Stock_ValuationDays', '0');
@@ -2068,6 +2292,19 @@ CREATE OR REPLACE FUNCTION spwfStatSalesReorg(lStartPeriod integer) RETURNS void
 $$;
 INSERT INTO tdStatSalesDetail (StatID, SalesPeriod, CustomerID, CustomerGroup, Turnover) VALUES
   (1601, 2023012, 12211, 'Alt', 100), (1602, 2024001, 12211, 'Alt', 200), (1603, 2024002, 12211, 'Alt', 300) ON CONFLICT DO NOTHING;
+-- 016: purchase statistics details likewise; spwfStatPurchaseReorg rebuilds the supplier-group totals.
+CREATE TABLE IF NOT EXISTS tdStatPurchaseDetail (StatID integer PRIMARY KEY, PurchasePeriod integer, SupplierID integer NOT NULL DEFAULT 0,
+  ProductID integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0, SupplierGroup varchar(50), ProductGroup varchar(50),
+  RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatPurchaseSupplierGroups (SupplierGroup varchar(50), PurchasePeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierGroup varchar(50);
+CREATE OR REPLACE FUNCTION spwfStatPurchaseReorg(lStartPeriod integer) RETURNS void LANGUAGE sql AS $$
+  DELETE FROM tdStatPurchaseSupplierGroups WHERE PurchasePeriod >= lStartPeriod;
+  INSERT INTO tdStatPurchaseSupplierGroups (SupplierGroup, PurchasePeriod, DivisionNr, Turnover, Quantity)
+    SELECT SupplierGroup, PurchasePeriod, DivisionNr, SUM(Turnover), SUM(Quantity) FROM tdStatPurchaseDetail WHERE PurchasePeriod >= lStartPeriod
+    GROUP BY SupplierGroup, PurchasePeriod, DivisionNr;
+$$;
 -- 090: monthly sales budgets per customer and the sales statistics of the year before.
 CREATE TABLE IF NOT EXISTS tdBudgetSalesCustomers (CustomerID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
@@ -2499,6 +2736,10 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderMainPos (MainPositionID integer PRIMARY K
   State1 numeric(19,4) NOT NULL DEFAULT 0, State2 numeric(19,4) NOT NULL DEFAULT 0, State3 numeric(19,4) NOT NULL DEFAULT 0,
   Completed1 smallint NOT NULL DEFAULT 0, Completed2 smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdOrderPosTexts (OrderPosID integer, TextType integer NOT NULL DEFAULT 0, TextContent text);
+-- 101: the position text catalog (PosTexts) and the sales states' transform lock.
+ALTER TABLE tdOrderPosTexts ADD COLUMN IF NOT EXISTS TextID integer, ADD COLUMN IF NOT EXISTS TextDesc varchar(255),
+  ADD COLUMN IF NOT EXISTS TextGroup varchar(100);
+ALTER TABLE tdSalesOrderStates ADD COLUMN IF NOT EXISTS TransformLock smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdSalesOrderPosVariants ADD COLUMN IF NOT EXISTS OrderID integer, ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0;
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS StockSessionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
   ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS ConsignmentWarehouse integer NOT NULL DEFAULT 0;
@@ -2530,7 +2771,10 @@ CREATE TABLE IF NOT EXISTS tdInventoryPos (PosID integer PRIMARY KEY, InventoryI
   PriceClose numeric(19,4) NOT NULL DEFAULT 0, PriceOpen numeric(19,4) NOT NULL DEFAULT 0, Locked smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdInventoryPosVariant (PosID integer, PosVariantID integer, VariantID integer NOT NULL DEFAULT 0, BalanceCount numeric(19,4),
   BalanceSystem numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdInventoryPosSerialNumbers (PosID integer, PosVariantID integer, IdentGroup integer, BalanceCount numeric(19,4));
+-- 149: the warehouse of an inventory (151's warehouse delete asks for an open one).
+ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS WarehouseID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdInventoryPosSerialNumbers (PosID integer, PosVariantID integer, IdentGroup integer, BalanceCount numeric(19,4),
+  BalanceSystem numeric(19,4));
 ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS Unit integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DeleteUnUsed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsClosed smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CloseUser varchar(50), ADD COLUMN IF NOT EXISTS CloseDate timestamp;
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS StockWithDrawalType integer NOT NULL DEFAULT 0;
@@ -2876,9 +3120,15 @@ CREATE TABLE IF NOT EXISTS tdDatevTransferBatches (BatchID integer PRIMARY KEY, 
 -- and values; the calculation as the server process "AccountingLiquidity" (sParams the dialog's
 -- <Values>: txtLiquiditySchema, cboInterval 0 day/1 week/2 month, txtDateTo, ...).
 -- ---------------------------------------------------------------------------------------------
-CREATE TABLE IF NOT EXISTS tdLiquiditySchemaPos (PosID integer PRIMARY KEY, SchemaID integer, PosIndex integer NOT NULL DEFAULT 0,
+CREATE TABLE IF NOT EXISTS tdLiquiditySchemaPos (PosID integer, SchemaID integer, PosIndex integer NOT NULL DEFAULT 0,
   PosTypeID integer NOT NULL DEFAULT 0, MethodID integer NOT NULL DEFAULT 0, PosDescription varchar(255), PaymentCondition integer NOT NULL DEFAULT 0,
-  PosValue varchar(255));
+  PosValue varchar(255), CalcFormula varchar(255), ChangeSign smallint NOT NULL DEFAULT 0, ShowPosNumber smallint NOT NULL DEFAULT 0,
+  Bold smallint NOT NULL DEFAULT 0, Italic smallint NOT NULL DEFAULT 0, Underline smallint NOT NULL DEFAULT 0, BottomLine smallint NOT NULL DEFAULT 0,
+  TopLine smallint NOT NULL DEFAULT 0, ShowPos smallint NOT NULL DEFAULT -1, Color varchar(20), ColorNegativeValues varchar(20),
+  PRIMARY KEY (SchemaID, PosID));
+-- 094: the manual values of a schema's positions (copied with a copied schema, issue 27).
+CREATE TABLE IF NOT EXISTS tdLiquidityManualValues (SchemaID integer, PosID integer, Value numeric(19,4) NOT NULL DEFAULT 0, Date timestamp,
+  Description varchar(255));
 CREATE TABLE IF NOT EXISTS tdLiquidityMethods (MethodID integer PRIMARY KEY, MethodDescription varchar(255), Edition varchar(255),
   BusinessTask varchar(255), BusinessTaskFullName varchar(255));
 CREATE TABLE IF NOT EXISTS tdLiquidityCalculations (CalcID integer PRIMARY KEY, UserName varchar(50), CalcDescription varchar(255), SchemaID integer,
@@ -2898,6 +3148,19 @@ ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS MarketingAttribute varchar(100)
   ADD COLUMN IF NOT EXISTS PortalID varchar(50), ADD COLUMN IF NOT EXISTS NoNewsletters smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdProspects (ProspectID integer PRIMARY KEY, AddressID integer, ProspectNumber varchar(50), ProspectGroup varchar(50),
   Representative integer NOT NULL DEFAULT 0, ProspectSource varchar(100));
+-- 095: who created and changed the rows that the role dialogs save (issue 27).
+ALTER TABLE tdProspects ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdPartners ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdCompetitors ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdEmployees ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
+-- A new employee becomes a resource (121 Resource.glGetEmployeeResource) of no group.
+ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS ResourceTypeID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ResourceDesc varchar(255),
+  ADD COLUMN IF NOT EXISTS ResourceGroupID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS UserInitials varchar(50);
 CREATE TABLE IF NOT EXISTS tdAddressSectors (AddressID integer PRIMARY KEY, IndustrySectorID integer);
 CREATE TABLE IF NOT EXISTS tdMarketingGroupMembers (MarketingGroup varchar(100), AddressID integer);
 CREATE TABLE IF NOT EXISTS tdCMSSiteTypeCreateProspects (SiteTypeID integer PRIMARY KEY, FieldInfo text, FieldNames text, FieldKeys text,
@@ -2924,9 +3187,12 @@ INSERT INTO tdCMSSiteTypeCreateProspectFields (SiteTypeID, FieldName, Mandetory,
 -- ---------------------------------------------------------------------------------------------
 -- 017 BusinessTasks.Base.DataView.DataViews: the computed-field and temp-table handlers of the
 -- data views (DataViewData events of 049 by view name: before fills temp rows and adds fields,
--- after fills the computed values; EntityHistoryRecords and UserAttributes are named per view by
--- the customer's own views, so they have no row here). The temp rows they write, and the day view
--- "CurrentMonth" over them (ViewOrder the day of the month); each temp view reads its own rows.
+-- after fills the computed values; UserAttributes is named per view by the customer's own views,
+-- so it has no row here; EntityHistoryRecords runs before every view (Common) and fills the temp
+-- rows of a view "EntityHistoryRead<entity>" or "EntityHistoryChange<entity>" from the records
+-- the user last read or saved, tsEntityRecordHistory). The temp rows they write, the day view
+-- "CurrentMonth" over them (ViewOrder the day of the month) and the customers last read; each
+-- temp view reads its own rows.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tsDataViewTemp (ClientID varchar(50), TempID integer, TempSubID integer NOT NULL DEFAULT 0,
   DataViewName varchar(100), ViewOrder integer NOT NULL DEFAULT 0);
@@ -3006,6 +3272,19 @@ INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Cat
   ('EntitySearchHistory', 'EntityName', 'Bereich', 0, '*', 0), ('EntitySearchHistory', 'SearchDesc', 'Suche', 0, '*', -1) ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1705, 'Suchen', 'tsEntitySearchHistory.SearchID') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1705, 'EntitySearchHistory') ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tsEntityRecordHistory (EntityName varchar(100), UserName varchar(50), RecordHistory text, RecordSaveHistory text,
+  PRIMARY KEY (EntityName, UserName));
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'Common', 1, 17, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.EntityHistoryRecords')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName, DefaultClause) VALUES
+  ('EntityHistoryReadCustomers', 'Zuletzt gelesene Kunden', 'tsDataViewTemp', 'TempID', 'tsDataViewTemp.DataViewName=''EntityHistoryReadCustomers''')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES
+  ('EntityHistoryReadCustomers', 'TempID', 'Kunde', 1, '*'), ('EntityHistoryReadCustomers', 'TempSubID', 'Reihenfolge', 1, '*'),
+  ('EntityHistoryReadCustomers', 'ClientID', 'Sitzung', 0, '*') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1706, 'Zuletzt gelesene Kunden', 'tsDataViewTemp.TempSubID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1706, 'EntityHistoryReadCustomers') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 029 shopping cart: site type 29 (class 17) adds products to the visitor's cart (site 29), site
@@ -3485,6 +3764,12 @@ CREATE TABLE IF NOT EXISTS tdSCProductProfiles (ProductProfileID integer PRIMARY
   PriceListID integer NOT NULL DEFAULT 0, LanguageID varchar(10));
 CREATE TABLE IF NOT EXISTS tdSCProductProfileProperties (ProductProfileID integer NOT NULL, PropertyName varchar(100) NOT NULL, PropertyValue varchar(500),
   PRIMARY KEY (ProductProfileID, PropertyName));
+-- 097 (issue 27): a profile's field assignments (copied with a copied profile, SCProductProfiles) and its name.
+ALTER TABLE tdSCProductProfiles ADD COLUMN IF NOT EXISTS ProfileDesc varchar(255);
+CREATE TABLE IF NOT EXISTS tdSCProductProfileFieldAssignments (ProductProfileFieldAssignmentID integer PRIMARY KEY, ProductProfileID integer,
+  FieldID integer NOT NULL DEFAULT 0, MaxFieldLength integer NOT NULL DEFAULT 0, Decimals integer NOT NULL DEFAULT 0, Param1Name varchar(100),
+  Param1Value varchar(255), Param2Name varchar(100), Param2Value varchar(255), Param3Name varchar(100), Param3Value varchar(255), Param4Name varchar(100),
+  Param4Value varchar(255), FixText varchar(255), ShopTypeFieldID integer NOT NULL DEFAULT 0, ShopFieldName varchar(100), ValueMapping integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSCProductProfileFieldMappings (ProductProfileID integer NOT NULL, ShopField varchar(100), ProductField varchar(100));
 CREATE TABLE IF NOT EXISTS tdSCProducts (SCProductID integer PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0,
   VariantID integer NOT NULL DEFAULT 0, ShopProductID varchar(50), SyncDate timestamp);
@@ -3920,6 +4205,9 @@ CREATE TABLE IF NOT EXISTS tdMarketingTargetGroups (TargetGroupID integer PRIMAR
   TargetGroupFilterAll integer NOT NULL DEFAULT 0, Additive integer NOT NULL DEFAULT 0, ContactMethod integer NOT NULL DEFAULT 0,
   OnlyContacts integer NOT NULL DEFAULT 0, AddressAttributesClause text, ContactAttributesClause text, ContactFilterClause text,
   ContactGroups varchar(255), CRMEventID integer NOT NULL DEFAULT 0, CRMEventType integer NOT NULL DEFAULT 0, AutoRecalcDynamic smallint NOT NULL DEFAULT 0);
+-- 099: who created and changed a target group (TargetGroups save, issue 27).
+ALTER TABLE tdMarketingTargetGroups ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
 CREATE TABLE IF NOT EXISTS tdMarketingTargetGroupFilter (TargetGroupID integer, AddressID integer, AdditionalAddress smallint NOT NULL DEFAULT 0,
   DynamicGroupName varchar(100));
 CREATE TABLE IF NOT EXISTS tdMarketingTargetGroupsDynamic (TargetGroupID integer, DynamicGroupName varchar(100));
