@@ -1515,6 +1515,22 @@ CREATE TABLE IF NOT EXISTS tdOpenItemsCredSub (OpenItemSubID integer PRIMARY KEY
 ALTER TABLE tdOpenItemsCredSub ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD COLUMN IF NOT EXISTS CurrUnitExternal varchar(10),
   ADD COLUMN IF NOT EXISTS BookingDate timestamp, ADD COLUMN IF NOT EXISTS CashDiscount numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CashDiscountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountExternal numeric(19,4) NOT NULL DEFAULT 0;
+-- 112: the supplier open item as OICredAccounting writes and reads it (a booking's item and its
+-- invoice and payment rows), the same form as the customer's.
+ALTER TABLE tdOpenItemsCredMain ADD COLUMN IF NOT EXISTS BookingID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingSource integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Period integer, ADD COLUMN IF NOT EXISTS InitialDate timestamp, ADD COLUMN IF NOT EXISTS AddressID integer,
+  ADD COLUMN IF NOT EXISTS DocumentNr varchar(50), ADD COLUMN IF NOT EXISTS PaymentCondition integer, ADD COLUMN IF NOT EXISTS PaymentTarget integer,
+  ADD COLUMN IF NOT EXISTS CashDiscountDuration1 integer, ADD COLUMN IF NOT EXISTS CashDiscountDuration2 integer, ADD COLUMN IF NOT EXISTS RepresentativeID integer,
+  ADD COLUMN IF NOT EXISTS SumInvoicedInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPayedInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TaxKey integer, ADD COLUMN IF NOT EXISTS VATNotDue integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS OPBankDataID integer,
+  ADD COLUMN IF NOT EXISTS ReferenceText varchar(100), ADD COLUMN IF NOT EXISTS InitialPurchaseOrderID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdOpenItemsCredSub ADD COLUMN IF NOT EXISTS BookingID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingSource integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DocumentNr varchar(50), ADD COLUMN IF NOT EXISTS DocumentDate timestamp,
+  ADD COLUMN IF NOT EXISTS Invoiced numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS InvoicedInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS InvoicedExternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Payed numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PayedInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PayedExternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS AccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS HasSumCashDiscountable integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumInvoicedCashDiscountable numeric(19,4) NOT NULL DEFAULT 0;
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
 VALUES ('Workplace', 'WorkplaceStart', 1, 112, 3, 'dorrador.BusinessTasks.OpenItems.Accounting', 'dorrador.BusinessTasks.OpenItems.Accounting.UpdateOpenItems');
 
@@ -1847,6 +1863,7 @@ ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS ProcessFlag integer, ADD 
   ADD COLUMN IF NOT EXISTS CashDiscountAmountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SetCompleted integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CompletedAccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingText varchar(255),
   ADD COLUMN IF NOT EXISTS LinkPosID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS CashTransferAccountID integer NOT NULL DEFAULT 0;
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('CreatePaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreatePaymentProposal', 50);
 -- 081 jQuery elements: page 3 with a tab menu of its subpages (4 open to the group Partner only,
@@ -2498,6 +2515,9 @@ CREATE TABLE IF NOT EXISTS tdReminderSourcesPosInterest (ReminderID integer, Ope
   Interest numeric(19,4));
 ALTER TABLE tdReminderResults ADD COLUMN IF NOT EXISTS LevelID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ConditionID integer,
   ADD COLUMN IF NOT EXISTS Language varchar(10), ADD COLUMN IF NOT EXISTS State smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdReminderResultsPos (ReminderID integer, OpenItemID integer, OpenItemSubID integer, DueDate timestamp,
+  ReminderLevel integer NOT NULL DEFAULT 0, Invoiced numeric(19,4) NOT NULL DEFAULT 0, Payed numeric(19,4) NOT NULL DEFAULT 0,
+  InterestDays integer, Interest numeric(19,4), DocumentDate timestamp, DocumentNr varchar(50), OpenItemNr varchar(50));
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('wfSysPrintVarTools.DataFunctions', 'Reminder', 1, 113, 4, 'dorrador.BusinessTasks.OpenItems.Reminders', 'dorrador.BusinessTasks.OpenItems.Reminders.PrintEvent'),
   ('SmartReports', 'LoadDataSource', 2, 113, 4, 'dorrador.BusinessTasks.OpenItems.Reminders', 'dorrador.BusinessTasks.OpenItems.Reminders.PrintEvent')
