@@ -2931,7 +2931,8 @@ INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdCMSSites', 1000), ('
 -- the CSV/XML import templates.
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS AccountNumber varchar(50), ADD COLUMN IF NOT EXISTS BankNumber varchar(20),
-  ADD COLUMN IF NOT EXISTS DocumentNumberTag integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ImpersonalAccountID integer NOT NULL DEFAULT 0;
+  ADD COLUMN IF NOT EXISTS DocumentNumberTag integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ImpersonalAccountID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CurrUnit varchar(10);
 ALTER TABLE tdBankDataS ADD COLUMN IF NOT EXISTS BankNumber varchar(20), ADD COLUMN IF NOT EXISTS BankAccountNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdBankAccountImportBatches (BankRecordBatchID integer PRIMARY KEY, UserInitials varchar(50), ImportDate timestamp,
   BankAccountID integer, StatementName varchar(100), DocumentNumber varchar(50), StatementDate timestamp, BatchDesc varchar(50),
@@ -2943,7 +2944,12 @@ CREATE TABLE IF NOT EXISTS tdBankAccountImportRecords (BankRecordID integer PRIM
   RefText1 varchar(35), RefText2 varchar(35), RefText3 varchar(35), RefText4 varchar(35), RefText5 varchar(50), RefText varchar(4000), MemoText varchar(4000),
   PaymentRefInfo varchar(100), CustomerID integer NOT NULL DEFAULT 0, SupplierID integer NOT NULL DEFAULT 0, ImpersonalAccountID integer NOT NULL DEFAULT 0,
   TemplateID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0, BookingRecognition varchar(50), BookingTextID integer NOT NULL DEFAULT 0,
-  CostCenterID integer NOT NULL DEFAULT 0, CostObjectiveID integer NOT NULL DEFAULT 0, SessionID integer NOT NULL DEFAULT 0, Flag integer NOT NULL DEFAULT 0);
+  CostCenterID integer NOT NULL DEFAULT 0, CostObjectiveID integer NOT NULL DEFAULT 0, SessionID integer NOT NULL DEFAULT 0, Flag integer NOT NULL DEFAULT 0,
+  SessionPosID integer NOT NULL DEFAULT 0, BookingTextBank varchar(255));
+CREATE TABLE IF NOT EXISTS tdBookingTexts (BookingTextID integer PRIMARY KEY, BookingText varchar(255));
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxCode integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TaxKeySuggestion integer;
+CREATE TABLE IF NOT EXISTS tsImportFields (ImportType varchar(50), FieldName varchar(100));
+CREATE TABLE IF NOT EXISTS tsBankNumbers (BankBic varchar(11), BankNumber varchar(20), BankName varchar(100));
 CREATE TABLE IF NOT EXISTS tdBankAccountImportRecordOpenItems (BankRecordID integer, OpenItemID integer, OpenItemType integer NOT NULL DEFAULT 0,
   SplitValuePayed numeric(19,4) NOT NULL DEFAULT 0, CashDiscount numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdImportDetectionGeneral (PropertyName varchar(100) PRIMARY KEY, PropertyValue varchar(255));
