@@ -1637,6 +1637,27 @@ ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS SessionID integer, ADD 
   ADD COLUMN IF NOT EXISTS DocumentNumber varchar(50);
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostAccounting smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS DefaultCostCenterID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DefaultCostObjectiveID integer NOT NULL DEFAULT 0;
+-- 058 AccountTemplates: a chart of accounts (tsAccountTemplates, its balance definitions) with its
+-- accounts, booking accounts, default accounts per tax key and tax accounts, imported into the
+-- division's ledger accounts (tdImpersonalAccounts) and settings.
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS DirectPosting smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS VATDeclarationPos varchar(50),
+  ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsAccountTemplates (TemplateID integer PRIMARY KEY, TemplateDesc varchar(100), BalanceDefinition text,
+  ProfitLossDefinition text, ManagementReportDefinition text);
+CREATE TABLE IF NOT EXISTS tsAccountTemplateAccounts (TemplateID integer, AccountNumber varchar(20), AccountDesc varchar(100), DatevAccount varchar(20),
+  DatevAutomatic smallint NOT NULL DEFAULT 0, AccountType integer NOT NULL DEFAULT 0, TaxCode integer, DirectPosting smallint NOT NULL DEFAULT 0,
+  VATDeclarationPos varchar(50), CurrUnit varchar(10));
+CREATE TABLE IF NOT EXISTS tsAccountTemplateBookingAccounts (TemplateID integer, AccountName varchar(50), AccountNumber varchar(20));
+CREATE TABLE IF NOT EXISTS tsAccountTemplateDefaultAccounts (TemplateID integer, TaxKey integer NOT NULL DEFAULT 0, PurchaseRevenueAccount varchar(20),
+  PurchaseVATAccount varchar(20), SalesRevenueAccount varchar(20), SalesCashDiscountAccount varchar(20), SalesVATAccount varchar(20),
+  PurchaseOICompleteAccount varchar(20), SalesVATAccountNotDue varchar(20), SalesOICompleteAccount varchar(20), SalesReceivedPrePayments varchar(20));
+CREATE TABLE IF NOT EXISTS tsAccountTemplateTaxAccounts (TemplateID integer, TaxKey integer NOT NULL DEFAULT 0, SalesTax smallint NOT NULL DEFAULT 0,
+  ImpersonalAccount varchar(20), ClearingAccount varchar(20), TaxAccount varchar(20), CashDiscountAccount varchar(20), AccountTemplate varchar(100));
+CREATE TABLE IF NOT EXISTS tdBookingDefaultAccounts (AccID integer PRIMARY KEY, DivisionNr integer NOT NULL DEFAULT 0, TaxKey integer NOT NULL DEFAULT 0,
+  PurchaseRevenueAccount integer NOT NULL DEFAULT 0, PurchaseCashDiscountAccount integer NOT NULL DEFAULT 0, PurchaseVATAccount integer NOT NULL DEFAULT 0,
+  SalesRevenueAccount integer NOT NULL DEFAULT 0, SalesCashDiscountAccount integer NOT NULL DEFAULT 0, SalesVATAccount integer NOT NULL DEFAULT 0,
+  PurchaseOICompleteAccount integer NOT NULL DEFAULT 0, SalesVATAccountNotDue integer NOT NULL DEFAULT 0, SalesOICompleteAccount integer NOT NULL DEFAULT 0,
+  SalesReceivedPrePayments integer NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- Report lists, part 2 (issue 8): the report classes of 127-131, 133, 134, 136, 138, 139 by their
@@ -2947,7 +2968,7 @@ CREATE TABLE IF NOT EXISTS tdBankAccountImportRecords (BankRecordID integer PRIM
   CostCenterID integer NOT NULL DEFAULT 0, CostObjectiveID integer NOT NULL DEFAULT 0, SessionID integer NOT NULL DEFAULT 0, Flag integer NOT NULL DEFAULT 0,
   SessionPosID integer NOT NULL DEFAULT 0, BookingTextBank varchar(255));
 CREATE TABLE IF NOT EXISTS tdBookingTexts (BookingTextID integer PRIMARY KEY, BookingText varchar(255));
-ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxCode integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TaxKeySuggestion integer;
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxCode integer, ADD COLUMN IF NOT EXISTS TaxKeySuggestion integer;
 CREATE TABLE IF NOT EXISTS tsImportFields (ImportType varchar(50), FieldName varchar(100));
 CREATE TABLE IF NOT EXISTS tsBankNumbers (BankBic varchar(11), BankNumber varchar(20), BankName varchar(100));
 CREATE TABLE IF NOT EXISTS tdBankAccountImportRecordOpenItems (BankRecordID integer, OpenItemID integer, OpenItemType integer NOT NULL DEFAULT 0,
