@@ -14,10 +14,16 @@ using System.Threading;
 
 namespace dorrador.BusinessTasks.Base.MailProvider.Ews
 {
-    public class EwsClient : IMailFolderImap, IMailFolderEws
+    public class EwsClient : IMailFolder, IMailFolderImap, IMailFolderEws
     {
         public EwsClient()
         {
+        }
+
+        /// <summary>Fetching an Exchange folder's mails (MailTools.gbGetMails) is its sync.</summary>
+        public bool gbGetMail(ClientInfo oClientInfo, DynamicObject oFolderInfo, bool bDelete, bool bDeleteExistingMails)
+        {
+            return gbSyncFolderMails(oClientInfo, oFolderInfo.get_lProp("FolderID", 0), bDelete, bDeleteExistingMails);
         }
 
         public bool gbSyncFolderMails(ClientInfo oClientInfo, int lFolderID, bool bDelete)
