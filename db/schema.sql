@@ -1531,6 +1531,15 @@ ALTER TABLE tdOpenItemsCredSub ADD COLUMN IF NOT EXISTS BookingID integer NOT NU
   ADD COLUMN IF NOT EXISTS PayedInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PayedExternal numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS AccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS HasSumCashDiscountable integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumInvoicedCashDiscountable numeric(19,4) NOT NULL DEFAULT 0;
+-- 112's server processes: the clean-up of the items a user marked (tsTempGeneral, TempType
+-- OpenItemClean + sParams "Debt"/"Cred", Value1 the difference to settle, ID1 a difference
+-- invoice) and the taxes of customer payments (sParams "DateFrom;DateTo").
+ALTER TABLE tsTempGeneral ADD COLUMN IF NOT EXISTS ID1 integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Value1 numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdOpenItemsDebtPaymentTax (PaymentID integer PRIMARY KEY, OpenItemSubID integer, TaxKey integer,
+  PaymentAmount numeric(19,4) NOT NULL DEFAULT 0, TaxAmount numeric(19,4) NOT NULL DEFAULT 0);
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CleanOpenItemsProcess', 'dorrador.BusinessTasks.OpenItems.Accounting', 'dorrador.BusinessTasks.OpenItems.Accounting.CleanOpenItemsProcess', 50),
+  ('PaymentTaxesProcess', 'dorrador.BusinessTasks.OpenItems.Accounting', 'dorrador.BusinessTasks.OpenItems.Accounting.PaymentTaxesProcess', 50);
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
 VALUES ('Workplace', 'WorkplaceStart', 1, 112, 3, 'dorrador.BusinessTasks.OpenItems.Accounting', 'dorrador.BusinessTasks.OpenItems.Accounting.UpdateOpenItems');
 

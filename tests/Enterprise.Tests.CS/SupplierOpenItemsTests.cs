@@ -8,7 +8,8 @@ using Xunit;
 
 // Issue 29: supplier invoices into 112's open items, paid through 056's payment proposal, its
 // batch booked in mode 1 (cash-transfer account) and mode 2 (the house bank's account); 055's
-// supplier open items in the liquidity forecast.
+// supplier open items in the liquidity forecast; 112's clean-up and payment-tax processes by their
+// rows.
 [Collection("Accounting")]
 public class SupplierOpenItemsTests
 {
@@ -136,5 +137,40 @@ public class SupplierOpenItemsTests
         int lCalcID = ClientValues.glGetClientValue(oClientInfo, "AccountingLiquidity_CalcID", 0);
         Assert.Equal(300m, Math.Abs(DataMethods.gcGetDBValue(oClientInfo, "Value", "tdLiquidityCalcValues", "CalcID=" + lCalcID + " AND PosID=290101 AND ColumnIndex=2")));
         Assert.Equal(0m, DataMethods.gcGetDBValue(oClientInfo, "Value", "tdLiquidityCalcValues", "CalcID=" + lCalcID + " AND PosID=290101 AND ColumnIndex=1"));
+    }
+    [Fact]
+    public void CleanUpProcessSettlesTheMarkedDifference()
+    {
+        ClientInfo oClientInfo = goSupplier();
+        string sError = "";
+        OpenItem oItem = goInvoice("ER-29005", 100m, new DateTime(2026, 3, 20));
+        Assert.True(OICredAccounting.gbAddNewOpenItem(oClientInfo, oItem, ref sError), sError);
+        Assert.True(OICredAccounting.gbAddPayment(oClientInfo, oItem.lOpenItemID, new DateTime(2026, 3, 22), "EUR", 97m, 0m, false));
+        Exec(oClientInfo, "DELETE FROM tsTempGeneral WHERE TempType='OpenItemCleanCred'");
+        Exec(oClientInfo, "INSERT INTO tsTempGeneral (UserInitials, TempType, MainID, Value1) VALUES ('" + oClientInfo.oClientProperties.sCurrentUser + "', 'OpenItemCleanCred', " + oItem.lOpenItemID + ", 3)");
+        int lCount = 0;
+        Assert.True(mbRunProcess(oClientInfo, "CleanOpenItemsProcess", "Cred", ref lCount), oClientInfo.oErrors.sErrText());
+        Assert.Equal(100m, DataMethods.gcGetDBValue(oClientInfo, "SumPayed", "tdOpenItemsCredMain", "OpenItemID=" + oItem.lOpenItemID));
+        Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "Completed", "tdOpenItemsCredMain", "OpenItemID=" + oItem.lOpenItemID));
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "MainID", "tsTempGeneral", "TempType='OpenItemCleanCred'"));
+    }
+
+    [Fact]
+    public void PaymentTaxesProcessTaxesACustomerPaymentOnce()
+    {
+        ClientInfo oClientInfo = goSession();
+        int lDivision = oClientInfo.oClientProperties.lDivisionNr;
+        Exec(oClientInfo, "DELETE FROM tdOpenItemsDebtPaymentTax WHERE OpenItemSubID=2900051");
+        Exec(oClientInfo, "DELETE FROM tdOpenItemsDebtSub WHERE OpenItemID=2900051");
+        Exec(oClientInfo, "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID=2900051");
+        Exec(oClientInfo, "INSERT INTO tdOpenItemsDebtMain (OpenItemID, OpenItemNr, CustomerID, DivisionNr, CurrUnit, TaxKey, SumInvoiced, SumInvoicedInternal) VALUES (2900051, 'RE-29051', 2900051, " + lDivision + ", 'EUR', 1, 119, 119)");
+        Exec(oClientInfo, "INSERT INTO tdOpenItemsDebtSub (OpenItemSubID, OpenItemID, BookingDate, Payed, PayedInternal) VALUES (2900051, 2900051, '2029-04-10', 119, 119)");
+        int lCount = 0;
+        Assert.True(mbRunProcess(oClientInfo, "PaymentTaxesProcess", "2029-04-01;2029-04-30", ref lCount), oClientInfo.oErrors.sErrText());
+        Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "PaymentAmount,TaxAmount", "tdOpenItemsDebtPaymentTax", "OpenItemSubID=2900051");
+        Assert.Equal(119m, rs["PaymentAmount"].cValue);
+        Assert.Equal(19m, rs["TaxAmount"].cValue);
+        Assert.True(mbRunProcess(oClientInfo, "PaymentTaxesProcess", "2029-04-01;2029-04-30", ref lCount));
+        Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdOpenItemsDebtPaymentTax", "OpenItemSubID=2900051"));
     }
 }
