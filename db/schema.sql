@@ -2502,6 +2502,20 @@ INSERT INTO tdPurchaseProposalOrders (BatchID, OrderID, CreationDate, UserName, 
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdDevices (DeviceID integer PRIMARY KEY, SupplierID integer NOT NULL DEFAULT 0);
 INSERT INTO tdDevices (DeviceID, SupplierID) VALUES (93401, 0), (93402, 9661) ON CONFLICT DO NOTHING;
+-- 034: a device (one serial number of a device dimension) and the parts built into it; a saved
+-- serial number of such a dimension creates its device, a saved sales order gives its devices
+-- their customer, a new purchase order their supplier (the handlers' rows).
+ALTER TABLE tdDevices ADD COLUMN IF NOT EXISTS DeviceNumber varchar(100), ADD COLUMN IF NOT EXISTS ProductID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DimensionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
+ALTER TABLE tdDimensions ADD COLUMN IF NOT EXISTS IsDevice smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdDevicePartAssignments (AssignmentID integer PRIMARY KEY, DeviceID integer, ProductID integer, VariantID integer NOT NULL DEFAULT 0,
+  IdentGroup integer, Quantity numeric(19,4) NOT NULL DEFAULT 0, DateAdd timestamp, CreationUser varchar(50));
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('SerialNumber', 'Create', 2, 34, 4, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.SerialNumberCreate'),
+  ('SerialNumbers', 'Create', 1, 34, 4, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.SerialNumbersCreate'),
+  ('SalesOrder', 'Save', 2, 34, 4, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.SalesOrderSave'),
+  ('PurchaseOrder', 'Save', 2, 34, 4, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.PurchaseOrderSave');
 CREATE TABLE IF NOT EXISTS tdResources (ResourceID integer PRIMARY KEY);
 ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS TimeModelID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS EntityName varchar(50),
   ADD COLUMN IF NOT EXISTS EntityID integer NOT NULL DEFAULT 0;
@@ -3189,7 +3203,9 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
 INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES
   (70, 'ChartDiagram', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.ChartDiagram') ON CONFLICT DO NOTHING;
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
-  ('PurchaseOrder', 'Save', 2, 2, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.EventPurchaseOrderSave') ON CONFLICT DO NOTHING;
+  ('PurchaseOrder', 'Save', 2, 2, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.EventPurchaseOrderSave'),
+  ('SalesOrder', 'Save', 2, 105, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.EventSalesOrderSave'),
+  ('SalesOrder', 'Delete', 1, 105, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.EventSalesOrderDelete') ON CONFLICT DO NOTHING;
 INSERT INTO tdCMSContentTypeClasses (ContentTypeClassID, AssemblyName, ClassName) VALUES
   (3101, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.PayPal'),
   (3102, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.ProductAvailability')

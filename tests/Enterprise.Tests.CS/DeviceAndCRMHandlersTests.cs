@@ -1,0 +1,67 @@
+using static TestSession;
+using dorrador.BusinessTasks.Sales.Orders;
+using dorrador.Sys.Data;
+using dorrador.Sys.Main;
+using dorrador.Sys.Tools;
+using Xunit;
+
+// Issue 29: 034's device handlers and 105's sales-order handler raised through their tsSysEvents
+// rows: a saved serial number of a device dimension becomes a device (once), a second creation of
+// that number is refused before it is saved, a saved sales order gives the order's device its
+// customer and logs a CRM contact when the setting asks for it.
+[Collection("Sales")]
+public class DeviceAndCRMHandlersTests
+{
+    [Fact]
+    public void SerialNumberBecomesADeviceThatTheSalesOrderGivesItsCustomer()
+    {
+        ClientInfo oClientInfo = goSession();
+        foreach (string sSql in new[] {
+            "DELETE FROM tdDevices WHERE ProductID=2900061", "DELETE FROM tdSerialNumbers WHERE ProductID=2900061",
+            "DELETE FROM tdDimensions WHERE DimensionID=2900061", "DELETE FROM tdSalesContacts WHERE ReferenceID=2900061",
+            "INSERT INTO tdDimensions (DimensionID, DimensionName, DimensionType, IsDevice) VALUES (2900061, 'Geräte-Nr. 29', 3, -1)",
+            "INSERT INTO tdSerialNumbers (ProductID, VariantID, IdentGroup, DimensionID, SerialNumber) VALUES (2900061, 0, 1, 2900061, 'G-29-001')" })
+            DataMethods2.glDBExecute(oClientInfo, sSql);
+
+        var oArgs = new DynamicObject();
+        oArgs.set_Prop("IdentGroup", 1);
+        oArgs.set_Prop("ProductID", 2900061);
+        oArgs.set_Prop("VariantID", 0);
+        oArgs.set_Prop("DimensionID", 2900061);
+        oArgs.set_Prop("SerialNumber", "G-29-001");
+        string sMsg = "";
+        Assert.True(SysEvents.gbRaiseAfterEventObject(oClientInfo, "SerialNumber", "Create", "", oArgs, ref sMsg), sMsg);
+        Assert.True(SysEvents.gbRaiseAfterEventObject(oClientInfo, "SerialNumber", "Create", "", oArgs, ref sMsg), sMsg);
+        int lDeviceID = DataMethods.glGetDBValue(oClientInfo, "DeviceID", "tdDevices", "ProductID=2900061 AND DeviceNumber='G-29-001'");
+        Assert.NotEqual(0, lDeviceID);
+        Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdDevices", "ProductID=2900061"));
+        Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "IsUsed", "tdSerialNumbers", "ProductID=2900061"));
+
+        var oNumbers = new dorrador.BusinessTasks.Stock.StockSerialNumbers.SerialNumbers();
+        var oNumber = new dorrador.BusinessTasks.Stock.StockSerialNumbers.SerialNumber { lProductID = 2900061 };
+        oNumber.colNumberInfo.Add("2900061;G-29-001", "ID2900061", -1, -1);
+        oNumbers.colNumbers.Add(oNumber, "N1", -1, -1);
+        sMsg = "";
+        Assert.False(SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SerialNumbers", "Create", "", oNumbers, ref sMsg));
+        Assert.Contains("bereits vorhanden", sMsg);
+
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "CRMOrderContactCreate", -1);
+        try
+        {
+            var oOrder = new SalesOrder();
+            oOrder.oMember.set_Prop("OrderID", 2900061);
+            oOrder.oMember.set_Prop("CustomerID", 2900061);
+            oOrder.oMember.set_Prop("AddressID", 2900061);
+            oOrder.oMember.set_Prop("DeviceID", lDeviceID);
+            oOrder.oMember.set_Prop("OrderNumber", "A-29061");
+            sMsg = "";
+            Assert.True(SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrder", "Save", "-1", oOrder, ref sMsg), sMsg);
+        }
+        finally
+        {
+            GeneralProperties.gbSetGeneralProperty(oClientInfo, "CRMOrderContactCreate", 0);
+        }
+        Assert.Equal(2900061, DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdDevices", "DeviceID=" + lDeviceID));
+        Assert.Contains("A-29061", DataMethods.gsGetDBValue(oClientInfo, "ContactDesc", "tdSalesContacts", "ReferenceType='SalesOrders' AND ReferenceID=2900061"));
+    }
+}
