@@ -1646,6 +1646,12 @@ ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS SessionID integer, ADD 
   ADD COLUMN IF NOT EXISTS DocumentNumber varchar(50);
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostAccounting smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS DefaultCostCenterID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DefaultCostObjectiveID integer NOT NULL DEFAULT 0;
+-- 058: the cash book's transfer into a booking session and its undo, the adjustment bookings, as
+-- server processes.
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CashBookTransfer', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookTransfer', 50),
+  ('CashBookTransferUndo', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookTransferUndo', 50),
+  ('AdjustmentBookingProcess', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.AdjustmentBookingProcess', 50);
 -- 058 AccountTemplates: a chart of accounts (tsAccountTemplates, its balance definitions) with its
 -- accounts, booking accounts, default accounts per tax key and tax accounts, imported into the
 -- division's ledger accounts (tdImpersonalAccounts) and settings.
@@ -1895,7 +1901,21 @@ ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS ProcessFlag integer, ADD 
   ADD COLUMN IF NOT EXISTS LinkPosID integer NOT NULL DEFAULT 0;
 ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS CashTransferAccountID integer NOT NULL DEFAULT 0;
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
-  ('CreatePaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreatePaymentProposal', 50);
+  ('CreatePaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreatePaymentProposal', 50),
+  ('CreatePaymentDebtProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreatePaymentDebtProposal', 50),
+  ('CreateDebitAdviceProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreateDebitAdviceProposal', 50),
+  ('PaymentProposalMailing', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.PaymentProposalMailing', 50),
+  ('DebitAdviceProposalMailing', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DebitAdviceProposalMailing', 50);
+-- 056's DTAUS file of a debit advice batch (output type 1) and the DTAUS and SEPA batch reports
+-- (sParams txtBatchID).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DebitAdviceProposal', 'ProcessProposalBatch', 1, 56, 4, 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSDA');
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('DTAUSReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'DTAUSReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSReport'),
+  ('DTAUSDAReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'DTAUSDAReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSDAReport'),
+  ('SEPAPaymentReport', 'dorrador.BusinessTasks.Accounting.PaymentSEPA', 'SEPAPaymentReport', 'dorrador.BusinessTasks.Accounting.PaymentSEPA.SEPAPaymentReport'),
+  ('SEPAPaymentReportDebt', 'dorrador.BusinessTasks.Accounting.PaymentSEPA', 'SEPAPaymentReportDebt', 'dorrador.BusinessTasks.Accounting.PaymentSEPA.SEPAPaymentReportDebt')
+  ON CONFLICT DO NOTHING;
 -- 081 jQuery elements: page 3 with a tab menu of its subpages (4 open to the group Partner only,
 -- 5 for all, 6 not in the menu). 084 shop elements: page 7 reorders a sales order into the cart
 -- and shows the cart's tax figures; the sales order (9601) with a goods and a coupon position.
@@ -2759,6 +2779,9 @@ CREATE TABLE IF NOT EXISTS tdLiquiditySchemaPos (PosID integer PRIMARY KEY, Sche
   PosValue varchar(255));
 CREATE TABLE IF NOT EXISTS tdLiquidityMethods (MethodID integer PRIMARY KEY, MethodDescription varchar(255), Edition varchar(255),
   BusinessTask varchar(255), BusinessTaskFullName varchar(255));
+INSERT INTO tdLiquidityMethods (MethodID, MethodDescription, Edition, BusinessTask, BusinessTaskFullName) VALUES
+  (24, 'Sammelrechnungsstapel', '', 'dorrador.BusinessTasks.Accounting.AccountingLiquidity', 'dorrador.BusinessTasks.Accounting.AccountingLiquidity.CollectiveInvoiceBatches')
+  ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdLiquidityCalculations (CalcID integer PRIMARY KEY, UserName varchar(50), CalcDescription varchar(255), SchemaID integer,
   LiquidFunds numeric(19,4) NOT NULL DEFAULT 0, AllDivisions smallint NOT NULL DEFAULT 0, "interval" integer NOT NULL DEFAULT 0, StartDate timestamp, FirstDate timestamp);
 CREATE TABLE IF NOT EXISTS tdLiquidityCalcColumns (CalcID integer, ColumnIndex integer, ColumnDescription varchar(255), PRIMARY KEY (CalcID, ColumnIndex));

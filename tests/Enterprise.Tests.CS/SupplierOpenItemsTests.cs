@@ -104,6 +104,13 @@ public class SupplierOpenItemsTests
         Assert.True(PaymentProposalProcess.gbProcessProposalBatch(oClientInfo, lBatchID, BankID, 2, 2, new DateTime(2026, 3, 31)), oClientInfo.oErrors.sErrText());
         Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "Completed", "tdOpenItemsCredMain", "OpenItemID=" + oSecond.lOpenItemID));
         Assert.Equal(2900001, DataMethods.glGetDBValue(oClientInfo, "AccountID", "tdOpenItemsCredSub", "Payed<>0 AND OpenItemID=" + oSecond.lOpenItemID));
+
+        // The batch's SEPA cover sheet, the report of its reporting row.
+        var oReport = goReport(oClientInfo, "SEPAPaymentReport");
+        string sReportParams = "<Params><txtBatchID>" + lBatchID + "</txtBatchID></Params>";
+        string sSheet = oReport.grsGetRptBody(oClientInfo, sReportParams, 1)[0].sValue;
+        Assert.Contains("SEPA-Begleitzettel", sSheet);
+        Assert.Contains("DE89370400440532013000", sSheet);
     }
 
     [Fact]
