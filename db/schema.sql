@@ -3784,6 +3784,19 @@ ALTER TABLE tdLeads ADD COLUMN IF NOT EXISTS LeadTransferProtocoll text, ADD COL
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('BusinessLink2', 'TransferSalesContact', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferSalesContact')
   ON CONFLICT DO NOTHING;
+-- 010's other partner methods by the names their code checks (BusinessLink, ISysEvents: the open
+-- inventories with their warehouses, an inventory's positions of a warehouse, the counted
+-- quantities saved) or by their class names (BusinessLink2, ISysEvents2, as TransferSalesContact).
+ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS IsClosed smallint NOT NULL DEFAULT 0;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('BusinessLink', 'GetInventories', 1, 1, 3, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.GetInventories'),
+  ('BusinessLink', 'ReadInventory', 1, 1, 3, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.ReadInventory'),
+  ('BusinessLink', 'SaveInventory', 1, 1, 3, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.SaveInventory'),
+  ('BusinessLink2', 'TransferContracts', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferContracts'),
+  ('BusinessLink2', 'TransferProspects', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferProspects'),
+  ('BusinessLink2', 'TransferUserData', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferUserData'),
+  ('BusinessLink2', 'UpdateHosting', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.UpdateHosting')
+  ON CONFLICT DO NOTHING;
 
 -- 118 BusinessTasks.PrintServices: what the print-form export/import reads and writes of a form
 -- and of a section's cells.

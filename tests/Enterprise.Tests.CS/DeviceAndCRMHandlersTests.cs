@@ -46,22 +46,49 @@ public class DeviceAndCRMHandlersTests
         Assert.Contains("bereits vorhanden", sMsg);
 
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "CRMOrderContactCreate", -1);
-        try
-        {
-            var oOrder = new SalesOrder();
-            oOrder.oMember.set_Prop("OrderID", 2900061);
-            oOrder.oMember.set_Prop("CustomerID", 2900061);
-            oOrder.oMember.set_Prop("AddressID", 2900061);
-            oOrder.oMember.set_Prop("DeviceID", lDeviceID);
-            oOrder.oMember.set_Prop("OrderNumber", "A-29061");
-            sMsg = "";
-            Assert.True(SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrder", "Save", "-1", oOrder, ref sMsg), sMsg);
-        }
-        finally
-        {
-            GeneralProperties.gbSetGeneralProperty(oClientInfo, "CRMOrderContactCreate", 0);
-        }
+        var oOrder = new SalesOrder();
+        oOrder.oMember.set_Prop("OrderID", 2900061);
+        oOrder.oMember.set_Prop("CustomerID", 2900061);
+        oOrder.oMember.set_Prop("AddressID", 2900061);
+        oOrder.oMember.set_Prop("DeviceID", lDeviceID);
+        oOrder.oMember.set_Prop("OrderNumber", "A-29061");
+        sMsg = "";
+        Assert.True(SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrder", "Save", "-1", oOrder, ref sMsg), sMsg);
         Assert.Equal(2900061, DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdDevices", "DeviceID=" + lDeviceID));
         Assert.Contains("A-29061", DataMethods.gsGetDBValue(oClientInfo, "ContactDesc", "tdSalesContacts", "ReferenceType='SalesOrders' AND ReferenceID=2900061"));
+    }
+}
+
+// Issue 29: 010's business-link inventory methods raised through their rows (BusinessLink, the
+// names their code checks): the open inventories with their warehouses, one warehouse's positions,
+// the counted quantities saved; a closed inventory is not offered.
+public class BusinessLinkInventoryTests
+{
+    [Fact]
+    public void PartnerReadsAndCountsAnInventory()
+    {
+        ClientInfo oClientInfo = goSession();
+        foreach (string sSql in new[] {
+            "DELETE FROM tdInventoryPos WHERE InventoryID IN (2900071,2900072)", "DELETE FROM tdInventory WHERE InventoryID IN (2900071,2900072)",
+            "DELETE FROM tdWarehouses WHERE WarehouseID=2900071", "DELETE FROM tdProducts WHERE ProductID=2900071",
+            "INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc) VALUES (2900071, 'Lager 29')",
+            "INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode) VALUES (2900071, 'P-29071', 'Schraube 29')",
+            "INSERT INTO tdInventory (InventoryID, InventoryDesc, IsClosed) VALUES (2900071, 'Inventur 29', 0), (2900072, 'Inventur 29 alt', -1)",
+            "INSERT INTO tdInventoryPos (PosID, InventoryID, ProductID, WarehouseID, Unit) VALUES (2900071, 2900071, 2900071, 2900071, 'Stk')" })
+            DataMethods2.glDBExecute(oClientInfo, sSql);
+
+        string sMsg = "";
+        Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "BusinessLink", "GetInventories", "", ref sMsg));
+        Assert.Contains("<ID>2900071</ID><Desc>Inventur 29</Desc><Warehouses><Warehouse><ID>2900071</ID>", sMsg.Replace("\r", "").Replace("\n", ""));
+        Assert.DoesNotContain("<ID>2900072</ID>", sMsg);
+
+        sMsg = "";
+        Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "BusinessLink", "ReadInventory", "2900071;2900071", ref sMsg));
+        Assert.Contains("<ProductNumber>P-29071</ProductNumber>", sMsg);
+
+        sMsg = "";
+        Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "BusinessLink", "SaveInventory",
+            "<Inventory><InventoryPos><PosID>2900071</PosID><Quantity>12</Quantity></InventoryPos></Inventory>", ref sMsg));
+        Assert.Equal(12m, DataMethods.gcGetDBValue(oClientInfo, "BalanceCount", "tdInventoryPos", "PosID=2900071"));
     }
 }
