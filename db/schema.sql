@@ -3776,6 +3776,33 @@ CREATE TABLE IF NOT EXISTS tdMarketingActivityAddresses (ActivityID integer, Add
   EMail varchar(100), Status varchar(255));
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('SendSerieMail', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SendSerieMail', 50) ON CONFLICT DO NOTHING;
+-- 104's other handlers by the events raised for them: the CRM contact of a mail (MailTools
+-- AddContact, after; a saved mail's sender, Mail SaveInfo), the newsletter's own placeholders;
+-- the dynamic target groups a target group names (tsDynamicTargetGroups, their settings in Params).
+ALTER TABLE tdMarketingTargetGroupsDynamic ADD COLUMN IF NOT EXISTS IsMandatory smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Params text;
+CREATE TABLE IF NOT EXISTS tdMarketingTargetGroupContacts (TargetGroupID integer, AddressID integer, ContactID integer);
+ALTER TABLE tdSalesContacts ADD COLUMN IF NOT EXISTS ActivityID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CRMEvent integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesProject integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS OpportunityID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ReferenceSalesOrderID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferencePurchaseOrderID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdSalesContactResults ADD COLUMN IF NOT EXISTS FollowUpPeriod integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MarketingScore integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TaskTeamID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TaskUserInitials varchar(50);
+ALTER TABLE tdSalesContactTypes ADD COLUMN IF NOT EXISTS MarketingScore integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsDynamicTargetGroups (DynamicGroupName varchar(100) PRIMARY KEY, BusinessComponent varchar(255), BusinessTaskFullName varchar(255));
+INSERT INTO tsDynamicTargetGroups (DynamicGroupName, BusinessComponent, BusinessTaskFullName) VALUES
+  ('AddressAttributes', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.AddressAttributes'),
+  ('AddressNewsletter', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.AddressNewsletter'),
+  ('ClientsByRegion', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.ClientsByRegion'),
+  ('ContactAttributes', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.ContactAttributes'),
+  ('ContactNewsletter', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.ContactNewsletter'),
+  ('CustomersByPriceList', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.CustomersByPriceList'),
+  ('SalesProductGroups', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesProductGroups'),
+  ('SalesTurnover', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesTurnover')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('MailTools', 'AddContact', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.EventMailTools'),
+  ('Mail', 'SaveInfo', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.MailCreateContact'),
+  ('PlaceHolders', 'SetCustomPlaceholders', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.EventNewsletterPlaceholder')
+  ON CONFLICT DO NOTHING;
 -- 010's transfer of a partner's sales contact (BusinessLink2/TransferSalesContact, ISysEvents2):
 -- the partner by its number, the foreign IDs the contact keeps, the lead's transfer protocol.
 ALTER TABLE tdPartners ADD COLUMN IF NOT EXISTS PartnerNumber varchar(50);

@@ -92,3 +92,22 @@ public class BusinessLinkInventoryTests
         Assert.Equal(12m, DataMethods.gcGetDBValue(oClientInfo, "BalanceCount", "tdInventoryPos", "PosID=2900071"));
     }
 }
+
+// Issue 29: 104's mail contact handler (MailTools AddContact, its row): a mail's CRM contact is
+// created once and its ID handed back, a second call for the same mail updates it.
+[Collection("Mail")]
+public class MailContactHandlerTests
+{
+    [Fact]
+    public void MailContactIsCreatedOnceThroughTheRow()
+    {
+        ClientInfo oClientInfo = goSession();
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdSalesContacts WHERE AddressID=2900081");
+        int lContactID = dorrador.BusinessTasks.Base.MailTools.MailTools.lAddContact(oClientInfo, 2900081, 1, 1, "Anfrage 29", 1, 2900081, 0, 0);
+        Assert.NotEqual(0, lContactID);
+        Assert.Equal("Anfrage 29", DataMethods.gsGetDBValue(oClientInfo, "ContactDesc", "tdSalesContacts", "ContactID=" + lContactID));
+        Assert.Equal("EMail", DataMethods.gsGetDBValue(oClientInfo, "ReferenceType", "tdSalesContacts", "ContactID=" + lContactID));
+        Assert.Equal(lContactID, dorrador.BusinessTasks.Base.MailTools.MailTools.lAddContact(oClientInfo, 2900081, 1, 1, "Anfrage 29", 1, 2900081, 0, 0));
+        Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdSalesContacts", "AddressID=2900081"));
+    }
+}
