@@ -3803,6 +3803,20 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('Mail', 'SaveInfo', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.MailCreateContact'),
   ('PlaceHolders', 'SetCustomPlaceholders', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.EventNewsletterPlaceholder')
   ON CONFLICT DO NOTHING;
+-- 104's mail sequences, checked by the timer service: a sequence's entries (sent AfterDays after an
+-- address's assignment), the assignments and the send log; a sequence with nothing due is checked
+-- again the next day at its StartCheckTime.
+CREATE TABLE IF NOT EXISTS tdMailSequences (MailSequenceID integer PRIMARY KEY, MailSequenceDesc varchar(255), InProcess smallint NOT NULL DEFAULT 0,
+  MaxDays integer NOT NULL DEFAULT 0, StartCheckTime varchar(10), NextCheckDate timestamp);
+CREATE TABLE IF NOT EXISTS tdMailSequenceEntries (MailSequenceEntryID integer PRIMARY KEY, MailSequenceID integer, AfterDays integer NOT NULL DEFAULT 0,
+  MailTemplateID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdMailSequenceAddressAssignments (MailSequenceAssignID integer PRIMARY KEY, MailSequenceID integer, AddressID integer,
+  ContactID integer NOT NULL DEFAULT 0, AssignDate timestamp);
+CREATE TABLE IF NOT EXISTS tdMailSequenceSendLog (MailSequenceEntryID integer, AddressID integer, ContactID integer NOT NULL DEFAULT 0, MailID integer,
+  SendDate timestamp);
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS NoNewsletters smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS NewsletterRegistrationState integer NOT NULL DEFAULT 0;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('TimerService', 'Timer', 1, 104, 3, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.TimerMailSequence') ON CONFLICT DO NOTHING;
 -- 010's transfer of a partner's sales contact (BusinessLink2/TransferSalesContact, ISysEvents2):
 -- the partner by its number, the foreign IDs the contact keeps, the lead's transfer protocol.
 ALTER TABLE tdPartners ADD COLUMN IF NOT EXISTS PartnerNumber varchar(50);

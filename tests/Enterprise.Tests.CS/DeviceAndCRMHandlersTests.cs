@@ -111,3 +111,22 @@ public class MailContactHandlerTests
         Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdSalesContacts", "AddressID=2900081"));
     }
 }
+
+// Issue 29: 104's mail-sequence check on the timer service (its TimerService row): a due sequence
+// with nothing to send is checked again the next day at its start time and left idle.
+[Collection("Mail")]
+public class MailSequenceTimerTests
+{
+    [Fact]
+    public void DueSequenceWithNothingToSendIsCheckedTomorrow()
+    {
+        ClientInfo oClientInfo = goSession();
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdMailSequences WHERE MailSequenceID=2900091");
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdMailSequences SET NextCheckDate='2099-01-01'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailSequences (MailSequenceID, MailSequenceDesc, StartCheckTime, NextCheckDate) VALUES (2900091, 'Begrüßung 29', '06:00', '2026-01-01')");
+        string sMsg = "";
+        Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "TimerService", "Timer", "<Params><DBName>enterprise</DBName></Params>", ref sMsg));
+        Assert.Equal(System.DateTime.Today.AddDays(1).AddHours(6), DataMethods.gdtGetDBValue(oClientInfo, "NextCheckDate", "tdMailSequences", "MailSequenceID=2900091"));
+        Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "InProcess", "tdMailSequences", "MailSequenceID=2900091"));
+    }
+}
