@@ -1652,6 +1652,21 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
   ('CashBookTransfer', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookTransfer', 50),
   ('CashBookTransferUndo', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookTransferUndo', 50),
   ('AdjustmentBookingProcess', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.AdjustmentBookingProcess', 50);
+-- 058 periodic bookings: recurring entry templates of a division (IntervalType 0 monthly to 4
+-- yearly from StartPeriod, until EndPeriod), their splits and cost allocations, and the journal of
+-- what each period booked into the session (setting BookingJournalIDPeriodicBooking).
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingPos (PosID integer PRIMARY KEY, DivisionNr integer NOT NULL DEFAULT 0, InActive smallint NOT NULL DEFAULT 0,
+  StartPeriod integer NOT NULL DEFAULT 0, EndPeriod integer, IntervalType integer NOT NULL DEFAULT 0, PeriodicBookingGroup varchar(50),
+  DocumentNumber varchar(50), TemplateID integer NOT NULL DEFAULT 0, DebitAccountType integer NOT NULL DEFAULT 0, DebitAccount integer NOT NULL DEFAULT 0,
+  CreditAccountType integer NOT NULL DEFAULT 0, CreditAccount integer NOT NULL DEFAULT 0, BookingAmount numeric(19,4) NOT NULL DEFAULT 0,
+  BookingText varchar(255), BookingMemo text, TaxType integer NOT NULL DEFAULT 0, TaxDirection integer NOT NULL DEFAULT 0, TaxKey integer,
+  TaxAmount numeric(19,4) NOT NULL DEFAULT 0, OpenItemType integer NOT NULL DEFAULT 0, OpenItemNumber varchar(50), PaymentCondition integer NOT NULL DEFAULT 0,
+  BookingSplitNet smallint NOT NULL DEFAULT 0, BalanceCarry smallint NOT NULL DEFAULT 0, CurrUnit varchar(10));
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosSplit (SplitPosID integer PRIMARY KEY, SessionPosID integer, AccountType integer, Account integer,
+  BookingAmount numeric(19,4) NOT NULL DEFAULT 0, BookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, BookingText varchar(255), TaxKey integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosCostAcc (PosID integer PRIMARY KEY, SessionPosID integer, CostCenterID integer NOT NULL DEFAULT 0,
+  CostObjectiveID integer NOT NULL DEFAULT 0, ProjectID integer NOT NULL DEFAULT 0, Amount numeric(19,4) NOT NULL DEFAULT 0, Percentage numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingJournal (PosID integer, SessionPosID integer, Period integer, PosIndex integer NOT NULL DEFAULT 0);
 -- 058 AccountTemplates: a chart of accounts (tsAccountTemplates, its balance definitions) with its
 -- accounts, booking accounts, default accounts per tax key and tax accounts, imported into the
 -- division's ledger accounts (tdImpersonalAccounts) and settings.
