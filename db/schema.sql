@@ -1921,6 +1921,25 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
   ('CreateDebitAdviceProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreateDebitAdviceProposal', 50),
   ('PaymentProposalMailing', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.PaymentProposalMailing', 50),
   ('DebitAdviceProposalMailing', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DebitAdviceProposalMailing', 50);
+-- 056's debit advice proposal (server process CreateDebitAdviceProposal): the batch, its positions
+-- (the customer's bank, amounts, the SEPA file's sum position), the collection types that allow
+-- a debit advice, the customer banks' mandates and sequence types; 057 SEPAAdvice writes the
+-- batch's SEPA direct-debit file (output type 2).
+CREATE TABLE IF NOT EXISTS tdDebitAdviceBatches (BatchID integer PRIMARY KEY, BatchDesc varchar(255), BatchNumber varchar(50), BankAccountID integer NOT NULL DEFAULT 0,
+  DivisionNumber integer, CreationDate timestamp, CreationUser varchar(50), BatchState integer NOT NULL DEFAULT 0, BookingDate timestamp, DueDate timestamp,
+  DueToDate timestamp, ProposalParams text, SEPAAdviceType integer NOT NULL DEFAULT 0, SEPASequenceType integer NOT NULL DEFAULT 0,
+  OutputType integer NOT NULL DEFAULT 0, OutputFileName varchar(255), OutputContent bytea, OutputReportData text);
+ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS LinkPosID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CustomerBankID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS DebitAdviceDesc varchar(255),
+  ADD COLUMN IF NOT EXISTS BookingText varchar(255), ADD COLUMN IF NOT EXISTS ErrorText varchar(255),
+  ADD COLUMN IF NOT EXISTS DebitAdviceAmount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountAmount numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DebitAdviceAmountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SetCompleted integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CompletedAccountID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DebitAdvicePos integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPosID integer;
+ALTER TABLE tdCollectionTypes ADD COLUMN IF NOT EXISTS DebitAdviceAllowed smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdBankData ADD COLUMN IF NOT EXISTS BankCollection smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DebitAdviceAllowed smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SEPAAdviceType integer, ADD COLUMN IF NOT EXISTS SEPASequenceType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BankAccountOwner varchar(100),
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS ChangeDate timestamp;
 -- 056's DTAUS file of a debit advice batch (output type 1) and the DTAUS and SEPA batch reports
 -- (sParams txtBatchID).
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES

@@ -1,0 +1,65 @@
+using static TestSession;
+using System;
+using System.Text;
+using dorrador.BusinessTasks.Accounting.PaymentProposal;
+using dorrador.Sys.Data;
+using dorrador.Sys.Main;
+using Xunit;
+
+// Issue 29: 056's debit advice proposal made by its server process (CreateDebitAdviceProposal)
+// from a customer's due open item with a mandate, and its batch run, which raises 057's
+// SEPAAdvice through its row: the SEPA direct-debit file of the batch, refused without the
+// division's creditor identifier.
+[Collection("Accounting")]
+public class DebitAdviceTests
+{
+    static void Exec(ClientInfo oClientInfo, string sSql) => DataMethods2.glDBExecute(oClientInfo, sSql);
+
+    [Fact]
+    public void DebitAdviceProposalBecomesASEPADirectDebitFile()
+    {
+        ClientInfo oClientInfo = goSession();
+        int lDivision = oClientInfo.oClientProperties.lDivisionNr;
+        string sToday = DateTime.Today.ToString("yyyy-MM-dd"), sMandate = DateTime.Today.AddMonths(-2).ToString("yyyy-MM-dd");
+        foreach (string sSql in new[] {
+            "DELETE FROM tdDebitAdviceBatchPos WHERE OpenItemID=2900111", "DELETE FROM tdDebitAdviceBatches WHERE BankAccountID=2900111",
+            "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID=2900111", "DELETE FROM tdCustomers WHERE CustomerID=2900111",
+            "DELETE FROM tdAddresses WHERE AddressID=2900111", "DELETE FROM tdBankData WHERE BankDataID=2900111",
+            "DELETE FROM tdBankAccounts WHERE BankAccountID=2900111", "DELETE FROM tdCollectionTypes WHERE CollectionTypeID='LS29'",
+            "INSERT INTO tdCollectionTypes (CollectionTypeID, DebitAdviceAllowed) VALUES ('LS29', -1)",
+            "INSERT INTO tdBankAccounts (BankAccountID, BankAccountName, IBAN, BIC) VALUES (2900111, 'Hausbank 29', 'DE89370400440532013000', 'COBADEFFXXX')",
+            "INSERT INTO tdAddresses (AddressID, Name1) VALUES (2900111, 'Kunde 29')",
+            "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (2900111, 'K-2900111', 2900111)",
+            "INSERT INTO tdBankData (BankDataID, CustomerID, BankIBAN, BankBIC, SEPAMandat, SEPADate, BankCollection, DefaultBank, SEPASequenceType, BankAccountOwner) " +
+            "VALUES (2900111, 2900111, 'DE02120300000000202051', 'BYLADEM1001', 'M-29', '" + sMandate + "', -1, -1, 2, 'Kunde 29')",
+            "INSERT INTO tdOpenItemsDebtMain (OpenItemID, OpenItemNr, CustomerID, AddressID, DivisionNr, CurrUnit, CollectionType, DueDate, SumInvoiced, SumInvoicedInternal) " +
+            "VALUES (2900111, 'RE-29111', 2900111, 2900111, " + lDivision + ", 'EUR', 'LS29', '" + sToday + "', 119, 119)" })
+            Exec(oClientInfo, sSql);
+
+        string sParams = "<Params><txtCustomerFromExt>K-2900111</txtCustomerFromExt><txtCustomerToExt>K-2900111</txtCustomerToExt>" +
+            "<txtDueDate>" + sToday + "</txtDueDate><txtBookingDate>" + sToday + "</txtBookingDate><txtDebitAdviceDesc>Rechnung $1</txtDebitAdviceDesc><cboSEPASequenceType>2</cboSEPASequenceType></Params>";
+        int lCount = 0;
+        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='CreateDebitAdviceProposal'");
+        Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "CreateDebitAdviceProposal", sParams, ref lCount), oClientInfo.oErrors.sErrText());
+        bool bEnd = false;
+        int lItem = 0;
+        while (!bEnd) Assert.True(ServerProcess.gbProcessItems(oClientInfo, "CreateDebitAdviceProposal", ref bEnd, ref lItem), oClientInfo.oErrors.sErrText());
+        Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, "CreateDebitAdviceProposal", false));
+        string sResult = ClientValues.gsGetClientValue(oClientInfo, "CreatedDebitAdviceProposalsResult");
+        Assert.StartsWith("OK$;$", sResult);
+        int lBatchID = int.Parse(sResult.Substring(5));
+        Assert.Equal(119m, DataMethods.gcGetDBValue(oClientInfo, "DebitAdviceAmount", "tdDebitAdviceBatchPos", "OpenItemID=2900111 AND BatchID=" + lBatchID));
+
+        // Without the creditor identifier of the division the file is refused and the batch stays open.
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "SEPA.CI", "", lDivision);
+        Assert.False(DebitAdviceProposalProcess.gbProcessProposalBatch(oClientInfo, lBatchID, 2900111, 2, 0, DateTime.Today));
+        Assert.Contains("CI-Nummer", oClientInfo.oErrors.sErrText());
+        oClientInfo.oErrors.bClear();
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "SEPA.CI", "DE98ZZZ09999999999", lDivision);
+        Assert.True(DebitAdviceProposalProcess.gbProcessProposalBatch(oClientInfo, lBatchID, 2900111, 2, 0, DateTime.Today), oClientInfo.oErrors.sErrText());
+        string sXml = Encoding.UTF8.GetString((byte[])DataMethods.gvntGetDBValue(oClientInfo, "OutputContent", "tdDebitAdviceBatches", "BatchID=" + lBatchID));
+        Assert.Contains("<MndtId>M-29</MndtId>", sXml);
+        Assert.Contains("<InstdAmt Ccy=\"EUR\">119.00</InstdAmt>", sXml);
+        Assert.Contains("DE02120300000000202051", sXml);
+    }
+}
