@@ -1940,6 +1940,18 @@ ALTER TABLE tdCollectionTypes ADD COLUMN IF NOT EXISTS DebitAdviceAllowed smalli
 ALTER TABLE tdBankData ADD COLUMN IF NOT EXISTS BankCollection smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DebitAdviceAllowed smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS SEPAAdviceType integer, ADD COLUMN IF NOT EXISTS SEPASequenceType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BankAccountOwner varchar(100),
   ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS ChangeDate timestamp;
+-- 056's payment of customer credits (server process CreatePaymentDebtProposal): its batch and the
+-- positions' columns; 057 SEPADebtPayment writes the batch's SEPA credit-transfer file.
+CREATE TABLE IF NOT EXISTS tdPaymentDebtBatches (BatchID integer PRIMARY KEY, BatchDesc varchar(255), BatchNumber varchar(50), BankAccountID integer NOT NULL DEFAULT 0,
+  DivisionNumber integer, CreationDate timestamp, CreationUser varchar(50), BatchState integer NOT NULL DEFAULT 0, BookingDate timestamp, DueDate timestamp,
+  ProposalParams text, OutputType integer NOT NULL DEFAULT 0, OutputFileName varchar(255), OutputContent bytea, OutputReportData text);
+ALTER TABLE tdPaymentDebtBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS ProcessFlag integer, ADD COLUMN IF NOT EXISTS ErrorText varchar(255),
+  ADD COLUMN IF NOT EXISTS PaymentAmount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountAmount numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PaymentAmountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS SetCompleted integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CompletedAccountID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PaymentDesc varchar(255), ADD COLUMN IF NOT EXISTS CustomerBankID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingText varchar(255),
+  ADD COLUMN IF NOT EXISTS LinkPosID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPosID integer;
+CREATE TABLE IF NOT EXISTS tdPaymentDebtBaseData (BaseDataName varchar(100), DivisionNr integer, BaseDataValue varchar(255), PRIMARY KEY (BaseDataName, DivisionNr));
 -- 056's DTAUS file of a debit advice batch (output type 1) and the DTAUS and SEPA batch reports
 -- (sParams txtBatchID).
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES

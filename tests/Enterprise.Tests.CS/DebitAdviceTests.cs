@@ -9,7 +9,8 @@ using Xunit;
 // Issue 29: 056's debit advice proposal made by its server process (CreateDebitAdviceProposal)
 // from a customer's due open item with a mandate, and its batch run, which raises 057's
 // SEPAAdvice through its row: the SEPA direct-debit file of the batch, refused without the
-// division's creditor identifier.
+// division's creditor identifier; a customer's credit paid out by CreatePaymentDebtProposal and
+// 057's SEPADebtPayment (its row) as a SEPA credit transfer.
 [Collection("Accounting")]
 public class DebitAdviceTests
 {
@@ -60,6 +61,46 @@ public class DebitAdviceTests
         string sXml = Encoding.UTF8.GetString((byte[])DataMethods.gvntGetDBValue(oClientInfo, "OutputContent", "tdDebitAdviceBatches", "BatchID=" + lBatchID));
         Assert.Contains("<MndtId>M-29</MndtId>", sXml);
         Assert.Contains("<InstdAmt Ccy=\"EUR\">119.00</InstdAmt>", sXml);
+        Assert.Contains("DE02120300000000202051", sXml);
+    }
+    [Fact]
+    public void CustomerCreditIsPaidOutAsASEPACreditTransfer()
+    {
+        ClientInfo oClientInfo = goSession();
+        int lDivision = oClientInfo.oClientProperties.lDivisionNr;
+        string sToday = DateTime.Today.ToString("yyyy-MM-dd");
+        foreach (string sSql in new[] {
+            "DELETE FROM tdPaymentDebtBatchPos WHERE OpenItemID=2900121", "DELETE FROM tdPaymentDebtBatches WHERE BankAccountID=2900121",
+            "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID=2900121", "DELETE FROM tdCustomers WHERE CustomerID=2900121",
+            "DELETE FROM tdAddresses WHERE AddressID=2900121", "DELETE FROM tdBankData WHERE BankDataID=2900121",
+            "DELETE FROM tdBankAccounts WHERE BankAccountID=2900121", "DELETE FROM tdCollectionTypes WHERE CollectionTypeID='GS29'",
+            "INSERT INTO tdCollectionTypes (CollectionTypeID, PaymentAllowed) VALUES ('GS29', -1)",
+            "INSERT INTO tdBankAccounts (BankAccountID, BankAccountName, IBAN, BIC) VALUES (2900121, 'Hausbank 29', 'DE89370400440532013000', 'COBADEFFXXX')",
+            "INSERT INTO tdAddresses (AddressID, Name1) VALUES (2900121, 'Kunde 29 Gutschrift')",
+            "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (2900121, 'K-2900121', 2900121)",
+            "INSERT INTO tdBankData (BankDataID, CustomerID, BankIBAN, BankBIC, BankCollection, DefaultBank, BankAccountOwner) " +
+            "VALUES (2900121, 2900121, 'DE02120300000000202051', 'BYLADEM1001', -1, -1, 'Kunde 29 Gutschrift')",
+            "INSERT INTO tdOpenItemsDebtMain (OpenItemID, OpenItemNr, CustomerID, AddressID, DivisionNr, CurrUnit, CollectionType, DueDate, SumInvoiced, SumInvoicedInternal) " +
+            "VALUES (2900121, 'GS-29121', 2900121, 2900121, " + lDivision + ", 'EUR', 'GS29', '" + sToday + "', -50, -50)" })
+            Exec(oClientInfo, sSql);
+
+        string sParams = "<Params><txtBankAccountID>2900121</txtBankAccountID><txtCustomerFromExt>K-2900121</txtCustomerFromExt><txtCustomerToExt>K-2900121</txtCustomerToExt>" +
+            "<txtDueDate>" + sToday + "</txtDueDate><txtBookingDate>" + sToday + "</txtBookingDate><txtPaymentDebtDesc>Gutschrift $1</txtPaymentDebtDesc></Params>";
+        int lCount = 0;
+        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='CreatePaymentDebtProposal'");
+        Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "CreatePaymentDebtProposal", sParams, ref lCount), oClientInfo.oErrors.sErrText());
+        bool bEnd = false;
+        int lItem = 0;
+        while (!bEnd) Assert.True(ServerProcess.gbProcessItems(oClientInfo, "CreatePaymentDebtProposal", ref bEnd, ref lItem), oClientInfo.oErrors.sErrText());
+        Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, "CreatePaymentDebtProposal", false));
+        string sResult = ClientValues.gsGetClientValue(oClientInfo, "CreatedPaymentDebtProposalsResult");
+        Assert.StartsWith("OK$;$", sResult);
+        int lBatchID = int.Parse(sResult.Substring(5));
+        Assert.Equal(-50m, DataMethods.gcGetDBValue(oClientInfo, "PaymentAmount", "tdPaymentDebtBatchPos", "OpenItemID=2900121 AND BatchID=" + lBatchID));
+
+        Assert.True(PaymentDebtProposalProcess.gbProcessProposalBatch(oClientInfo, lBatchID, 2900121, 2, 0, DateTime.Today), oClientInfo.oErrors.sErrText());
+        string sXml = Encoding.UTF8.GetString((byte[])DataMethods.gvntGetDBValue(oClientInfo, "OutputContent", "tdPaymentDebtBatches", "BatchID=" + lBatchID));
+        Assert.Contains("<InstdAmt Ccy=\"EUR\">50.00</InstdAmt>", sXml);
         Assert.Contains("DE02120300000000202051", sXml);
     }
 }
