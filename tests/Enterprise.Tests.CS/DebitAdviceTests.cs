@@ -59,6 +59,8 @@ public class DebitAdviceTests
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "SEPA.CI", "DE98ZZZ09999999999", lDivision);
         Assert.True(DebitAdviceProposalProcess.gbProcessProposalBatch(oClientInfo, lBatchID, 2900111, 2, 0, DateTime.Today), oClientInfo.oErrors.sErrText());
         string sXml = Encoding.UTF8.GetString((byte[])DataMethods.gvntGetDBValue(oClientInfo, "OutputContent", "tdDebitAdviceBatches", "BatchID=" + lBatchID));
+        // The customer's item, due this month, is not left for the liquidity forecast of other tests.
+        Exec(oClientInfo, "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID=2900111");
         Assert.Contains("<MndtId>M-29</MndtId>", sXml);
         Assert.Contains("<InstdAmt Ccy=\"EUR\">119.00</InstdAmt>", sXml);
         Assert.Contains("DE02120300000000202051", sXml);
@@ -100,6 +102,7 @@ public class DebitAdviceTests
 
         Assert.True(PaymentDebtProposalProcess.gbProcessProposalBatch(oClientInfo, lBatchID, 2900121, 2, 0, DateTime.Today), oClientInfo.oErrors.sErrText());
         string sXml = Encoding.UTF8.GetString((byte[])DataMethods.gvntGetDBValue(oClientInfo, "OutputContent", "tdPaymentDebtBatches", "BatchID=" + lBatchID));
+        Exec(oClientInfo, "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID=2900121");
         Assert.Contains("<InstdAmt Ccy=\"EUR\">50.00</InstdAmt>", sXml);
         Assert.Contains("DE02120300000000202051", sXml);
     }
