@@ -1951,6 +1951,12 @@ ALTER TABLE tdPaymentDebtBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD 
   ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS SetCompleted integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CompletedAccountID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS PaymentDesc varchar(255), ADD COLUMN IF NOT EXISTS CustomerBankID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingText varchar(255),
   ADD COLUMN IF NOT EXISTS LinkPosID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPosID integer;
+-- 056's payment and debit advice mailings (sParams the BatchID) reach the contact marked for it.
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS UseForDebitAdvice smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS MailID integer;
+ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS MailID integer;
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Communication1 varchar(100), ADD COLUMN IF NOT EXISTS Communication2 varchar(100),
+  ADD COLUMN IF NOT EXISTS Communication3 varchar(100), ADD COLUMN IF NOT EXISTS Communication4 varchar(100);
 CREATE TABLE IF NOT EXISTS tdPaymentDebtBaseData (BaseDataName varchar(100), DivisionNr integer, BaseDataValue varchar(255), PRIMARY KEY (BaseDataName, DivisionNr));
 -- 056's DTAUS file of a debit advice batch (output type 1) and the DTAUS and SEPA batch reports
 -- (sParams txtBatchID).
@@ -3593,7 +3599,8 @@ INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, AddressI
 -- processing rows it writes once a mail is saved; sales order 7901 of address 7901 to mail.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdMailTemplates (MailTemplateID integer PRIMARY KEY, MailTemplateFrom varchar(255),
-  CreateContact smallint NOT NULL DEFAULT 0, ContactDesc varchar(255), ContactResult varchar(100), ContactTopic varchar(100), ContactType varchar(100));
+  CreateContact smallint NOT NULL DEFAULT 0, ContactDesc varchar(255), ContactResult varchar(100), ContactTopic varchar(100), ContactType varchar(100),
+  IsSignature smallint NOT NULL DEFAULT 0, MailTemplateName varchar(255));
 CREATE TABLE IF NOT EXISTS tdWorkflowRuleProcessings (ProcessingID integer PRIMARY KEY, RuleID integer, ProcessingDate timestamp,
   EntityID integer NOT NULL DEFAULT 0, RecordID integer NOT NULL DEFAULT 0);
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS DeliveryAddressID integer NOT NULL DEFAULT 0,

@@ -1,5 +1,6 @@
 using static TestSession;
 using System;
+using System.Linq;
 using dorrador.BusinessTasks.Accounting.PaymentProposal;
 using dorrador.BusinessTasks.OpenItems.Accounting;
 using dorrador.Sys.Data;
@@ -9,7 +10,7 @@ using Xunit;
 // Issue 29: supplier invoices into 112's open items, paid through 056's payment proposal, its
 // batch booked in mode 1 (cash-transfer account) and mode 2 (the house bank's account); 055's
 // supplier open items in the liquidity forecast; 112's clean-up and payment-tax processes by their
-// rows.
+// rows; the payment advice mailed to the supplier by 056's mailing process.
 [Collection("Accounting")]
 public class SupplierOpenItemsTests
 {
@@ -179,5 +180,47 @@ public class SupplierOpenItemsTests
         Assert.Equal(19m, rs["TaxAmount"].cValue);
         Assert.True(mbRunProcess(oClientInfo, "PaymentTaxesProcess", "2029-04-01;2029-04-30", ref lCount));
         Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdOpenItemsDebtPaymentTax", "OpenItemSubID=2900051"));
+    }
+    [Fact]
+    public void PaymentAdviceIsMailedToTheSupplierOfAPaidPosition()
+    {
+        ClientInfo oClientInfo = goSupplier();
+        string sError = "";
+        Assert.True(OICredAccounting.gbAddNewOpenItem(oClientInfo, goInvoice("ER-29006", 80m, new DateTime(2026, 3, 20)), ref sError), sError);
+        Exec(oClientInfo, "UPDATE tdAddresses SET EMail='lieferant29@example.org', Language='D' WHERE AddressID=" + SupplierID);
+        Exec(oClientInfo, "DELETE FROM tdMailContents WHERE MailID IN (SELECT MailID FROM tdMailInfos WHERE FolderID=2900131)");
+        Exec(oClientInfo, "DELETE FROM tdMailInfos WHERE FolderID=2900131");
+        Exec(oClientInfo, "DELETE FROM tdMailFolderProperties WHERE MailFolderID=2900131");
+        Exec(oClientInfo, "DELETE FROM tdMailFolders WHERE MailFolderID=2900131");
+        Exec(oClientInfo, "DELETE FROM tdMailTemplateTexts WHERE MailTemplateID=2900131");
+        Exec(oClientInfo, "DELETE FROM tdMailTemplates WHERE MailTemplateID=2900131");
+        Exec(oClientInfo, "INSERT INTO tdMailTemplates (MailTemplateID, MailTemplateFrom) VALUES (2900131, 'zahlung29@example.org')");
+        Exec(oClientInfo, "INSERT INTO tdMailTemplateTexts (MailTemplateID, TemplateLanguage, MailTemplateSubject, TemplateText) VALUES " +
+            "(2900131, 'D', 'Zahlungsavis', 'Wir zahlen: $PaymentPositions$'), (2900131, 'DE', 'Zahlungsavis', 'Wir zahlen: $PaymentPositions$')");
+        Exec(oClientInfo, "INSERT INTO tdPaymentBaseData(BaseDataName,DivisionNr,BaseDataValue) VALUES ('MailTemplateID',1,'2900131')");
+        Exec(oClientInfo, "INSERT INTO tdMailFolders(MailFolderID,MailFolderName,MailFolderType,Owner) VALUES (2900131,'Zahlungen 29','mfOutgoing','ADM')");
+        var oListener = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+        oListener.Start();
+        dorrador.Sys.Email.FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 2900131, "EMail", "zahlung29@example.org");
+        dorrador.Sys.Email.FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 2900131, "SMTPServer", "127.0.0.1");
+        dorrador.Sys.Email.FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 2900131, "SMTPPort", ((System.Net.IPEndPoint)oListener.LocalEndpoint).Port.ToString());
+        var tData = System.Threading.Tasks.Task.Run(() => msReceiveOne(oListener));
+
+        int lBatchID = mlPropose(oClientInfo);
+        Assert.True(PaymentProposalProcess.gbProcessProposalBatch(oClientInfo, lBatchID, BankID, 2, 0, new DateTime(2026, 3, 31)), oClientInfo.oErrors.sErrText());
+        int lCount = 0;
+        Assert.True(mbRunProcess(oClientInfo, "PaymentProposalMailing", lBatchID.ToString(), ref lCount), oClientInfo.oErrors.sErrText());
+        Assert.True(tData.Wait(20000));
+        oListener.Stop();
+        Assert.Contains("lieferant29@example.org", tData.Result);
+        Assert.Contains("Subject: Zahlungsavis", tData.Result);
+        // The body (base64) lists the paid position in place of $PaymentPositions$.
+        string sBody = System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(string.Concat(
+            tData.Result.Split('\n').Select(l => l.Trim()).SkipWhile(l => !l.StartsWith("Content-Transfer-Encoding")).Skip(1).Where(l => l.Length > 0))));
+        Assert.Contains("Wir zahlen:", sBody);
+        Assert.Contains("ER-29006", sBody);
+        // The test's outgoing folder, with its listener gone, is not left for other senders.
+        Exec(oClientInfo, "DELETE FROM tdMailFolderProperties WHERE MailFolderID=2900131");
+        Exec(oClientInfo, "DELETE FROM tdMailFolders WHERE MailFolderID=2900131");
     }
 }
