@@ -9,7 +9,7 @@ using Xunit;
 // Issue 29: 056's debit advice proposal made by its server process (CreateDebitAdviceProposal)
 // from a customer's due open item with a mandate, and its batch run, which raises 057's
 // SEPAAdvice through its row: the SEPA direct-debit file of the batch, refused without the
-// division's creditor identifier; a customer's credit paid out by CreatePaymentDebtProposal and
+// division's creditor identifier, the advice mailed to the customer; a customer's credit paid out by CreatePaymentDebtProposal and
 // 057's SEPADebtPayment (its row) as a SEPA credit transfer.
 [Collection("Accounting")]
 public class DebitAdviceTests
@@ -59,6 +59,34 @@ public class DebitAdviceTests
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "SEPA.CI", "DE98ZZZ09999999999", lDivision);
         Assert.True(DebitAdviceProposalProcess.gbProcessProposalBatch(oClientInfo, lBatchID, 2900111, 2, 0, DateTime.Today), oClientInfo.oErrors.sErrText());
         string sXml = Encoding.UTF8.GetString((byte[])DataMethods.gvntGetDBValue(oClientInfo, "OutputContent", "tdDebitAdviceBatches", "BatchID=" + lBatchID));
+        // The debit advice is mailed to the customer by the batch's mailing process.
+        foreach (string sSql in new[] {
+            "UPDATE tdAddresses SET EMail='kunde29@example.org', Language='D' WHERE AddressID=2900111",
+            "DELETE FROM tdMailFolderProperties WHERE MailFolderID=2900141", "DELETE FROM tdMailFolders WHERE MailFolderID=2900141",
+            "DELETE FROM tdMailTemplateTexts WHERE MailTemplateID=2900141", "DELETE FROM tdMailTemplates WHERE MailTemplateID=2900141",
+            "DELETE FROM tdDebitAdviceBaseData WHERE BaseDataName='MailTemplateID' AND DivisionNr=" + lDivision,
+            "INSERT INTO tdDebitAdviceBaseData (BaseDataName, DivisionNr, BaseDataValue) VALUES ('MailTemplateID', " + lDivision + ", '2900141')",
+            "INSERT INTO tdMailTemplates (MailTemplateID, MailTemplateFrom) VALUES (2900141, 'lastschrift29@example.org')",
+            "INSERT INTO tdMailTemplateTexts (MailTemplateID, TemplateLanguage, MailTemplateSubject, TemplateText) VALUES (2900141, 'D', 'Lastschriftavis', 'Wir buchen ab.')",
+            "INSERT INTO tdMailFolders (MailFolderID, MailFolderName, MailFolderType, Owner) VALUES (2900141, 'Lastschriften 29', 'mfOutgoing', 'ADM')" })
+            Exec(oClientInfo, sSql);
+        var oListener = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+        oListener.Start();
+        dorrador.Sys.Email.FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 2900141, "EMail", "lastschrift29@example.org");
+        dorrador.Sys.Email.FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 2900141, "SMTPServer", "127.0.0.1");
+        dorrador.Sys.Email.FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 2900141, "SMTPPort", ((System.Net.IPEndPoint)oListener.LocalEndpoint).Port.ToString());
+        var tData = System.Threading.Tasks.Task.Run(() => msReceiveOne(oListener));
+        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='DebitAdviceProposalMailing'");
+        Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "DebitAdviceProposalMailing", lBatchID.ToString(), ref lCount), oClientInfo.oErrors.sErrText());
+        for (bEnd = false; !bEnd;) Assert.True(ServerProcess.gbProcessItems(oClientInfo, "DebitAdviceProposalMailing", ref bEnd, ref lItem), oClientInfo.oErrors.sErrText());
+        Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, "DebitAdviceProposalMailing", false));
+        Assert.True(tData.Wait(20000));
+        oListener.Stop();
+        Assert.Contains("RCPT TO:<kunde29@example.org>", tData.Result);
+        Assert.Contains("Subject: Lastschriftavis", tData.Result);
+        Exec(oClientInfo, "DELETE FROM tdMailFolderProperties WHERE MailFolderID=2900141");
+        Exec(oClientInfo, "DELETE FROM tdMailFolders WHERE MailFolderID=2900141");
+
         // The customer's item, due this month, is not left for the liquidity forecast of other tests.
         Exec(oClientInfo, "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID=2900111");
         Assert.Contains("<MndtId>M-29</MndtId>", sXml);
