@@ -1005,6 +1005,8 @@ ALTER TABLE tdMailContents ADD COLUMN IF NOT EXISTS MailID integer NOT NULL DEFA
   ADD COLUMN IF NOT EXISTS ContentTypeName varchar(255), ADD COLUMN IF NOT EXISTS ContentDisposition varchar(50),
   ADD COLUMN IF NOT EXISTS ContentDispositionFileName varchar(255), ADD COLUMN IF NOT EXISTS ContentBody text, ADD COLUMN IF NOT EXISTS ContentBinary text,
   ADD COLUMN IF NOT EXISTS DocID integer NOT NULL DEFAULT 0;
+-- A user's mail folder tree: each folder's path of folder IDs per owner (EWS folders are found by it).
+CREATE TABLE IF NOT EXISTS tdMailFolderTrees (MailFolderID integer, Owner varchar(50), FolderTree varchar(255));
 CREATE TABLE IF NOT EXISTS tsMailFolderTypes (MailFolderTypeName varchar(50) PRIMARY KEY, BusinessTask varchar(255), BusinessTaskFullName varchar(255),
   Income smallint NOT NULL DEFAULT 0, Outgoing smallint NOT NULL DEFAULT 0, Deleted smallint NOT NULL DEFAULT 0, Draft smallint NOT NULL DEFAULT 0,
   Spam smallint NOT NULL DEFAULT 0);
@@ -2677,6 +2679,9 @@ CREATE FUNCTION wf_text_eq_int(text, integer) RETURNS boolean LANGUAGE sql IMMUT
 CREATE FUNCTION wf_int_eq_text(integer, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS $$ SELECT $1::text = $2 $$;
 CREATE OPERATOR = (LEFTARG = text, RIGHTARG = integer, FUNCTION = wf_text_eq_int);
 CREATE OPERATOR = (LEFTARG = integer, RIGHTARG = text, FUNCTION = wf_int_eq_text);
+-- An approved request stands as an absence of the employee's resource in the planning.
+CREATE TABLE IF NOT EXISTS tdResourceAbsences (AbsenceID integer PRIMARY KEY, ResourceID integer, AllocFrom timestamp, AllocTo timestamp,
+  AbsenceDesc varchar(100), AbsenceTypeID integer NOT NULL DEFAULT 0, EmployeeLeaveRequestsID integer, CalendarID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdAbsenteeismTypes (AbsenteeismTypeID integer PRIMARY KEY, AbsenteeismTypeDesc varchar(100),
   SubstractFromTotal integer NOT NULL DEFAULT 0, IsSpecialLeave smallint NOT NULL DEFAULT 0, IsAbsenceReplacementRequired smallint NOT NULL DEFAULT 0,
   ApprovalChain smallint NOT NULL DEFAULT 0, AutoApprove smallint NOT NULL DEFAULT 0);
@@ -3112,7 +3117,9 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('TimerService', 'Timer', 1, 2, 3, 'dorrador.BusinessTasks.Reporting.MapReports', 'dorrador.BusinessTasks.Reporting.MapReports.AddressCoordinatesTimerService'),
   ('MapReportMethods', 'GetCoordinatesNominatim', 1, 1, 4, 'Geocoder', 'Geocoder.GeocoderSetting')
 ON CONFLICT DO NOTHING;
--- 050: an impersonal account's own DATEV number and whether DATEV books its tax itself.
+-- 050: an impersonal account's own DATEV number and whether DATEV books its tax itself; the
+-- language codes DATEV gets for a customer's or supplier's language.
+CREATE TABLE IF NOT EXISTS tdUserLanguages (LanguageID varchar(10) PRIMARY KEY, ExternalID varchar(10), LanguageInternalID integer NOT NULL DEFAULT 0);
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS DatevAccount varchar(20), ADD COLUMN IF NOT EXISTS DatevAutomatic smallint NOT NULL DEFAULT 0;
 
 -- ---------------------------------------------------------------------------------------------
