@@ -754,13 +754,11 @@ CREATE TABLE IF NOT EXISTS tdAssetAccrualVariants (AssetAccrualVariantID integer
 CREATE TABLE IF NOT EXISTS tdPeriods (Period integer PRIMARY KEY, PeriodDesc varchar(50), StartDate timestamp, EndDate timestamp,
   PeriodClosed smallint NOT NULL DEFAULT 0, PeriodLocked smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tsUserPreferences (Preference varchar(255), UserName varchar(50), PrefValue text, PRIMARY KEY (Preference, UserName));
-CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY);
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Name1 varchar(100);
 CREATE TABLE IF NOT EXISTS tdSuppliers (SupplierID integer PRIMARY KEY);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierNumber varchar(50);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0;
 -- 053: cost centres and objectives, cost booking sessions and positions, their cost postings
-CREATE TABLE IF NOT EXISTS tdBaseNumberFormats (EntityName varchar(100) PRIMARY KEY);
 ALTER TABLE tdBaseNumberFormats ADD COLUMN IF NOT EXISTS NumberPrefix varchar(20);
 CREATE TABLE IF NOT EXISTS tdImpersonalAccounts (AccountID integer PRIMARY KEY, AccountNumber varchar(20), AccountDesc varchar(100));
 CREATE TABLE tdCostCenter (CostCenterID integer PRIMARY KEY, CostCenterNumber varchar(20));
@@ -807,14 +805,16 @@ CREATE TABLE IF NOT EXISTS tdDebitAdviceBaseData (BaseDataName varchar(100), Div
 -- 057: debit advice batches (SEPAAdvice) and customer payment batches (SEPADebtPayment), their positions
 CREATE TABLE IF NOT EXISTS tdDebitAdviceBatches (BatchID integer PRIMARY KEY, BatchNumber varchar(50), BatchState integer NOT NULL DEFAULT 0,
   DivisionNumber integer, DueDate timestamp, BookingDate timestamp, SEPAAdviceType integer NOT NULL DEFAULT 0, OutputType integer,
-  BankAccountID integer, OutputContent bytea, OutputFileName varchar(255), OutputReportData text);
+  BankAccountID integer, OutputContent bytea, OutputFileName varchar(255), OutputReportData text,
+  BatchDesc varchar(255), CreationDate timestamp, CreationUser varchar(50), DueToDate timestamp, ProposalParams text, SEPASequenceType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdDebitAdviceBatchPos (PosID integer PRIMARY KEY);
 ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS CustomerBankID integer,
   ADD COLUMN IF NOT EXISTS DebitAdviceDesc varchar(255), ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS DebitAdviceAmount numeric(19,4),
   ADD COLUMN IF NOT EXISTS SumPosID integer, ADD COLUMN IF NOT EXISTS ErrorText text;
 CREATE TABLE IF NOT EXISTS tdPaymentDebtBatches (BatchID integer PRIMARY KEY, BatchNumber varchar(50), BatchState integer NOT NULL DEFAULT 0,
   DivisionNumber integer, DueDate timestamp, BookingDate timestamp, OutputType integer, BankAccountID integer, OutputContent bytea,
-  OutputFileName varchar(255), OutputReportData text);
+  OutputFileName varchar(255), OutputReportData text,
+  BatchDesc varchar(255), CreationDate timestamp, CreationUser varchar(50), ProposalParams text);
 CREATE TABLE IF NOT EXISTS tdPaymentDebtBatchPos (PosID integer PRIMARY KEY);
 ALTER TABLE tdPaymentDebtBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS CustomerBankID integer,
   ADD COLUMN IF NOT EXISTS PaymentDesc varchar(255), ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS PaymentAmount numeric(19,4),
@@ -1025,12 +1025,11 @@ CREATE TABLE IF NOT EXISTS tdLiquiditySchema (SchemaID integer PRIMARY KEY, Sche
 CREATE TABLE IF NOT EXISTS tdCostObjectiveAllocationPos (PosID integer PRIMARY KEY, AllocationID integer, CostID integer, PosValue numeric(19,4));
 -- 098: the languages of users and their internal numbers; the accounts' sub-account and posting
 -- columns that 094's checks read.
-CREATE TABLE IF NOT EXISTS tdUserLanguages (LanguageID varchar(10) PRIMARY KEY, LanguageDesc varchar(100), LanguageInternalID integer NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdImpersonalAccounts (AccountID integer PRIMARY KEY, AccountNumber varchar(20), AccountDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdUserLanguages (LanguageID varchar(10) PRIMARY KEY, LanguageDesc varchar(100), LanguageInternalID integer NOT NULL DEFAULT 0,
+  ExternalID varchar(50));
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS DirectPosting smallint NOT NULL DEFAULT -1, ADD COLUMN IF NOT EXISTS IsSubAccount smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS MainAccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 0;
 -- The descriptions of table columns that messages name (158 Dictionary.gsGetDBFieldDescription).
-CREATE TABLE IF NOT EXISTS tsDBFieldDescriptions (TableName varchar(100), FieldName varchar(100), FieldDesc varchar(255), PRIMARY KEY (TableName, FieldName));
 INSERT INTO tsDBFieldDescriptions (TableName, FieldName, FieldDesc) VALUES ('tdReminderLevels', 'LevelNumber', 'Mahnstufe') ON CONFLICT DO NOTHING;
 -- 101: purchase order states beside the sales ones (their lock columns and the position texts'
 -- catalog columns where those tables are made).
@@ -1271,6 +1270,8 @@ ALTER TABLE tdMailContents ADD COLUMN IF NOT EXISTS MailID integer NOT NULL DEFA
   ADD COLUMN IF NOT EXISTS ContentTypeName varchar(255), ADD COLUMN IF NOT EXISTS ContentDisposition varchar(50),
   ADD COLUMN IF NOT EXISTS ContentDispositionFileName varchar(255), ADD COLUMN IF NOT EXISTS ContentBody text, ADD COLUMN IF NOT EXISTS ContentBinary text,
   ADD COLUMN IF NOT EXISTS DocID integer NOT NULL DEFAULT 0;
+-- A user's mail folder tree: each folder's path of folder IDs per owner (EWS folders are found by it).
+CREATE TABLE IF NOT EXISTS tdMailFolderTrees (MailFolderID integer, Owner varchar(50), FolderTree varchar(255));
 CREATE TABLE IF NOT EXISTS tsMailFolderTypes (MailFolderTypeName varchar(50) PRIMARY KEY, BusinessTask varchar(255), BusinessTaskFullName varchar(255),
   Income smallint NOT NULL DEFAULT 0, Outgoing smallint NOT NULL DEFAULT 0, Deleted smallint NOT NULL DEFAULT 0, Draft smallint NOT NULL DEFAULT 0,
   Spam smallint NOT NULL DEFAULT 0);
@@ -1603,7 +1604,6 @@ CREATE TABLE tdHelpTopicDocuments (TopicDocID integer PRIMARY KEY, TopicID integ
 CREATE TABLE tdHelpTopicLog (LogID integer PRIMARY KEY, TopicID integer, LogDate timestamp);
 CREATE TABLE tdHelpTopicWindows (WindowName varchar(255), TopicID integer, PRIMARY KEY (WindowName, TopicID));
 CREATE TABLE tdHelpAlternativeLanguages (LanguageID varchar(10), AlternativeLanguageID varchar(10), PRIMARY KEY (LanguageID, AlternativeLanguageID));
-CREATE TABLE IF NOT EXISTS tdUserLanguages (LanguageID varchar(10) PRIMARY KEY, LanguageInternalID integer NOT NULL DEFAULT 0, ExternalID varchar(50));
 
 -- ---------------------------------------------------------------------------------------------
 -- 076 FrontendApp.AspTabletTools: the tablet home lines' handler (publisher Tablet, event
@@ -1738,10 +1738,8 @@ ALTER TABLE tdOpenItemsDebtSub ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD 
   ADD COLUMN IF NOT EXISTS SumInvoicedCashDiscountable numeric(19,4) NOT NULL DEFAULT 0;
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS PaymentBehavior varchar(10);
 CREATE TABLE IF NOT EXISTS tdReminderLevels (LevelID integer PRIMARY KEY, LevelNumber integer, ReminderCondition integer);
-CREATE TABLE IF NOT EXISTS tdDebitAdviceBatchPos (PosID integer PRIMARY KEY);
 ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD COLUMN IF NOT EXISTS ProcessFlag integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS OpenItemChanged smallint NOT NULL DEFAULT 0;
-CREATE TABLE IF NOT EXISTS tdPaymentDebtBatchPos (PosID integer PRIMARY KEY);
 ALTER TABLE tdPaymentDebtBatchPos ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD COLUMN IF NOT EXISTS OpenItemChanged smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdTransferAccounting (TransferID integer PRIMARY KEY, ItemType integer, ItemID integer, TransferStatus smallint NOT NULL DEFAULT 0,
   DivisionNr integer, BookingDate timestamp, ExternalID varchar(255), UserName varchar(50), CreationDate timestamp);
@@ -1866,6 +1864,31 @@ CREATE TABLE IF NOT EXISTS tdOpenItemsCredSub (OpenItemSubID integer PRIMARY KEY
 ALTER TABLE tdOpenItemsCredSub ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD COLUMN IF NOT EXISTS CurrUnitExternal varchar(10),
   ADD COLUMN IF NOT EXISTS BookingDate timestamp, ADD COLUMN IF NOT EXISTS CashDiscount numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CashDiscountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountExternal numeric(19,4) NOT NULL DEFAULT 0;
+-- 112: the supplier open item as OICredAccounting writes and reads it (a booking's item and its
+-- invoice and payment rows), the same form as the customer's.
+ALTER TABLE tdOpenItemsCredMain ADD COLUMN IF NOT EXISTS BookingID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingSource integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Period integer, ADD COLUMN IF NOT EXISTS InitialDate timestamp, ADD COLUMN IF NOT EXISTS AddressID integer,
+  ADD COLUMN IF NOT EXISTS DocumentNr varchar(50), ADD COLUMN IF NOT EXISTS PaymentCondition integer, ADD COLUMN IF NOT EXISTS PaymentTarget integer,
+  ADD COLUMN IF NOT EXISTS CashDiscountDuration1 integer, ADD COLUMN IF NOT EXISTS CashDiscountDuration2 integer, ADD COLUMN IF NOT EXISTS RepresentativeID integer,
+  ADD COLUMN IF NOT EXISTS SumInvoicedInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPayedInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TaxKey integer, ADD COLUMN IF NOT EXISTS VATNotDue integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS OPBankDataID integer,
+  ADD COLUMN IF NOT EXISTS ReferenceText varchar(100), ADD COLUMN IF NOT EXISTS InitialPurchaseOrderID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdOpenItemsCredSub ADD COLUMN IF NOT EXISTS BookingID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingSource integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DocumentNr varchar(50), ADD COLUMN IF NOT EXISTS DocumentDate timestamp,
+  ADD COLUMN IF NOT EXISTS Invoiced numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS InvoicedInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS InvoicedExternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Payed numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PayedInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PayedExternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS AccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS HasSumCashDiscountable integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumInvoicedCashDiscountable numeric(19,4) NOT NULL DEFAULT 0;
+-- 112's server processes: the clean-up of the items a user marked (tsTempGeneral, TempType
+-- OpenItemClean + sParams "Debt"/"Cred", Value1 the difference to settle, ID1 a difference
+-- invoice) and the taxes of customer payments (sParams "DateFrom;DateTo").
+ALTER TABLE tsTempGeneral ADD COLUMN IF NOT EXISTS ID1 integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Value1 numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdOpenItemsDebtPaymentTax (PaymentID integer PRIMARY KEY, OpenItemSubID integer, TaxKey integer,
+  PaymentAmount numeric(19,4) NOT NULL DEFAULT 0, TaxAmount numeric(19,4) NOT NULL DEFAULT 0);
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CleanOpenItemsProcess', 'dorrador.BusinessTasks.OpenItems.Accounting', 'dorrador.BusinessTasks.OpenItems.Accounting.CleanOpenItemsProcess', 50),
+  ('PaymentTaxesProcess', 'dorrador.BusinessTasks.OpenItems.Accounting', 'dorrador.BusinessTasks.OpenItems.Accounting.PaymentTaxesProcess', 50);
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
 VALUES ('Workplace', 'WorkplaceStart', 1, 112, 3, 'dorrador.BusinessTasks.OpenItems.Accounting', 'dorrador.BusinessTasks.OpenItems.Accounting.UpdateOpenItems');
 
@@ -1985,7 +2008,8 @@ CREATE TABLE IF NOT EXISTS tdPeriodicBookingPos (PosID integer PRIMARY KEY, Peri
   OpenItemType integer NOT NULL DEFAULT 0, OpenItemNumber varchar(50), PaymentCondition integer NOT NULL DEFAULT 0,
   BookingSplitNet integer NOT NULL DEFAULT 0, BalanceCarry integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosSplit (SplitPosID integer PRIMARY KEY, SessionPosID integer, AccountType integer, Account integer,
-  BookingAmount numeric(19,4) NOT NULL DEFAULT 0, BookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, BookingText varchar(255));
+  BookingAmount numeric(19,4) NOT NULL DEFAULT 0, BookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, BookingText varchar(255),
+  TaxKey integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosCostAcc (PosID integer PRIMARY KEY, SessionPosID integer, CostCenterID integer NOT NULL DEFAULT 0,
   CostObjectiveID integer NOT NULL DEFAULT 0, ProjectID integer NOT NULL DEFAULT 0, Amount numeric(19,4) NOT NULL DEFAULT 0, Percentage numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPeriodicBookingJournal (PosID integer, SessionPosID integer, Period integer, PosIndex integer, PRIMARY KEY (PosID, Period));
@@ -2009,6 +2033,36 @@ CREATE TABLE IF NOT EXISTS tdVATDeclarationList (ListID integer PRIMARY KEY, Lis
 CREATE TABLE IF NOT EXISTS tdVATDeclarationListPos (ListID integer, VATPosNr integer, Amount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ListID, VATPosNr));
 CREATE TABLE IF NOT EXISTS tdElsterLog (LogID integer PRIMARY KEY, VATListID integer, UserName varchar(50), LogDate timestamp, ErrorCode varchar(20),
   ErrorCode2 varchar(20), Ticket varchar(100), LogText text, ErrorText text);
+-- 058: the cash book's transfer into a booking session and its undo, the adjustment bookings, as
+-- server processes.
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CashBookTransfer', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookTransfer', 50),
+  ('CashBookTransferUndo', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookTransferUndo', 50),
+  ('AdjustmentBookingProcess', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.AdjustmentBookingProcess', 50);
+-- 058 periodic bookings: recurring entry templates of a division (IntervalType 0 monthly to 4
+-- yearly from StartPeriod, until EndPeriod), their splits and cost allocations, and the journal of
+-- what each period booked into the session (setting BookingJournalIDPeriodicBooking).
+-- 058 AccountTemplates: a chart of accounts (tsAccountTemplates, its balance definitions) with its
+-- accounts, booking accounts, default accounts per tax key and tax accounts, imported into the
+-- division's ledger accounts (tdImpersonalAccounts) and settings.
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS DirectPosting smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS VATDeclarationPos varchar(50),
+  ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsAccountTemplates (TemplateID integer PRIMARY KEY, TemplateDesc varchar(100), BalanceDefinition text,
+  ProfitLossDefinition text, ManagementReportDefinition text);
+CREATE TABLE IF NOT EXISTS tsAccountTemplateAccounts (TemplateID integer, AccountNumber varchar(20), AccountDesc varchar(100), DatevAccount varchar(20),
+  DatevAutomatic smallint NOT NULL DEFAULT 0, AccountType integer NOT NULL DEFAULT 0, TaxCode integer, DirectPosting smallint NOT NULL DEFAULT 0,
+  VATDeclarationPos varchar(50), CurrUnit varchar(10));
+CREATE TABLE IF NOT EXISTS tsAccountTemplateBookingAccounts (TemplateID integer, AccountName varchar(50), AccountNumber varchar(20));
+CREATE TABLE IF NOT EXISTS tsAccountTemplateDefaultAccounts (TemplateID integer, TaxKey integer NOT NULL DEFAULT 0, PurchaseRevenueAccount varchar(20),
+  PurchaseVATAccount varchar(20), SalesRevenueAccount varchar(20), SalesCashDiscountAccount varchar(20), SalesVATAccount varchar(20),
+  PurchaseOICompleteAccount varchar(20), SalesVATAccountNotDue varchar(20), SalesOICompleteAccount varchar(20), SalesReceivedPrePayments varchar(20));
+CREATE TABLE IF NOT EXISTS tsAccountTemplateTaxAccounts (TemplateID integer, TaxKey integer NOT NULL DEFAULT 0, SalesTax smallint NOT NULL DEFAULT 0,
+  ImpersonalAccount varchar(20), ClearingAccount varchar(20), TaxAccount varchar(20), CashDiscountAccount varchar(20), AccountTemplate varchar(100));
+CREATE TABLE IF NOT EXISTS tdBookingDefaultAccounts (AccID integer PRIMARY KEY, DivisionNr integer NOT NULL DEFAULT 0, TaxKey integer NOT NULL DEFAULT 0,
+  PurchaseRevenueAccount integer NOT NULL DEFAULT 0, PurchaseCashDiscountAccount integer NOT NULL DEFAULT 0, PurchaseVATAccount integer NOT NULL DEFAULT 0,
+  SalesRevenueAccount integer NOT NULL DEFAULT 0, SalesCashDiscountAccount integer NOT NULL DEFAULT 0, SalesVATAccount integer NOT NULL DEFAULT 0,
+  PurchaseOICompleteAccount integer NOT NULL DEFAULT 0, SalesVATAccountNotDue integer NOT NULL DEFAULT 0, SalesOICompleteAccount integer NOT NULL DEFAULT 0,
+  SalesReceivedPrePayments integer NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- Report lists, part 2 (issue 8): the report classes of 127-131, 133, 134, 136, 138, 139 by their
@@ -2235,8 +2289,53 @@ ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS ProcessFlag integer, ADD 
   ADD COLUMN IF NOT EXISTS CashDiscountAmountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SetCompleted integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CompletedAccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingText varchar(255),
   ADD COLUMN IF NOT EXISTS LinkPosID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS CashTransferAccountID integer NOT NULL DEFAULT 0;
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
-  ('CreatePaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreatePaymentProposal', 50);
+  ('CreatePaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreatePaymentProposal', 50),
+  ('CreatePaymentDebtProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreatePaymentDebtProposal', 50),
+  ('CreateDebitAdviceProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreateDebitAdviceProposal', 50),
+  ('PaymentProposalMailing', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.PaymentProposalMailing', 50),
+  ('DebitAdviceProposalMailing', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DebitAdviceProposalMailing', 50);
+-- 056's debit advice proposal (server process CreateDebitAdviceProposal): the batch, its positions
+-- (the customer's bank, amounts, the SEPA file's sum position), the collection types that allow
+-- a debit advice, the customer banks' mandates and sequence types; 057 SEPAAdvice writes the
+-- batch's SEPA direct-debit file (output type 2).
+ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS LinkPosID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CustomerBankID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS DebitAdviceDesc varchar(255),
+  ADD COLUMN IF NOT EXISTS BookingText varchar(255), ADD COLUMN IF NOT EXISTS ErrorText varchar(255),
+  ADD COLUMN IF NOT EXISTS DebitAdviceAmount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountAmount numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DebitAdviceAmountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SetCompleted integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CompletedAccountID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DebitAdvicePos integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPosID integer;
+ALTER TABLE tdCollectionTypes ADD COLUMN IF NOT EXISTS DebitAdviceAllowed smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdBankData ADD COLUMN IF NOT EXISTS BankCollection smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DebitAdviceAllowed smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SEPAAdviceType integer, ADD COLUMN IF NOT EXISTS SEPASequenceType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BankAccountOwner varchar(100),
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS ChangeDate timestamp;
+-- 056's payment of customer credits (server process CreatePaymentDebtProposal): its batch and the
+-- positions' columns; 057 SEPADebtPayment writes the batch's SEPA credit-transfer file.
+ALTER TABLE tdPaymentDebtBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS ProcessFlag integer, ADD COLUMN IF NOT EXISTS ErrorText varchar(255),
+  ADD COLUMN IF NOT EXISTS PaymentAmount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountAmount numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PaymentAmountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS SetCompleted integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CompletedAccountID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PaymentDesc varchar(255), ADD COLUMN IF NOT EXISTS CustomerBankID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingText varchar(255),
+  ADD COLUMN IF NOT EXISTS LinkPosID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPosID integer;
+-- 056's payment and debit advice mailings (sParams the BatchID) reach the contact marked for it.
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS UseForDebitAdvice smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS MailID integer;
+ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS MailID integer;
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Communication1 varchar(100), ADD COLUMN IF NOT EXISTS Communication2 varchar(100),
+  ADD COLUMN IF NOT EXISTS Communication3 varchar(100), ADD COLUMN IF NOT EXISTS Communication4 varchar(100);
+CREATE TABLE IF NOT EXISTS tdPaymentDebtBaseData (BaseDataName varchar(100), DivisionNr integer, BaseDataValue varchar(255), PRIMARY KEY (BaseDataName, DivisionNr));
+-- 056's DTAUS file of a debit advice batch (output type 1) and the DTAUS and SEPA batch reports
+-- (sParams txtBatchID).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DebitAdviceProposal', 'ProcessProposalBatch', 1, 56, 4, 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSDA');
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('DTAUSReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'DTAUSReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSReport'),
+  ('DTAUSDAReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'DTAUSDAReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSDAReport'),
+  ('SEPAPaymentReport', 'dorrador.BusinessTasks.Accounting.PaymentSEPA', 'SEPAPaymentReport', 'dorrador.BusinessTasks.Accounting.PaymentSEPA.SEPAPaymentReport'),
+  ('SEPAPaymentReportDebt', 'dorrador.BusinessTasks.Accounting.PaymentSEPA', 'SEPAPaymentReportDebt', 'dorrador.BusinessTasks.Accounting.PaymentSEPA.SEPAPaymentReportDebt')
+  ON CONFLICT DO NOTHING;
 -- 081 jQuery elements: page 3 with a tab menu of its subpages (4 open to the group Partner only,
 -- 5 for all, 6 not in the menu). 084 shop elements: page 7 reorders a sales order into the cart
 -- and shows the cart's tax figures; the sales order (9601) with a goods and a coupon position.
@@ -2744,7 +2843,6 @@ ALTER TABLE tdSalesOrderPosVariants ADD COLUMN IF NOT EXISTS OrderID integer, AD
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS StockSessionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
   ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS ConsignmentWarehouse integer NOT NULL DEFAULT 0;
 -- The sales statistics that SalesStat books on a final save (StatID counted by the database).
-CREATE TABLE IF NOT EXISTS tdStatSalesDetail (StatID integer PRIMARY KEY);
 CREATE SEQUENCE IF NOT EXISTS tdStatSalesDetail_StatID;
 ALTER TABLE tdStatSalesDetail ALTER COLUMN StatID SET DEFAULT nextval('tdStatSalesDetail_StatID');
 ALTER TABLE tdStatSalesDetail ADD COLUMN IF NOT EXISTS OrderID integer, ADD COLUMN IF NOT EXISTS OrderPosID integer,
@@ -2885,6 +2983,20 @@ INSERT INTO tdPurchaseProposalOrders (BatchID, OrderID, CreationDate, UserName, 
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdDevices (DeviceID integer PRIMARY KEY, SupplierID integer NOT NULL DEFAULT 0);
 INSERT INTO tdDevices (DeviceID, SupplierID) VALUES (93401, 0), (93402, 9661) ON CONFLICT DO NOTHING;
+-- 034: a device (one serial number of a device dimension) and the parts built into it; a saved
+-- serial number of such a dimension creates its device, a saved sales order gives its devices
+-- their customer, a new purchase order their supplier (the handlers' rows).
+ALTER TABLE tdDevices ADD COLUMN IF NOT EXISTS DeviceNumber varchar(100), ADD COLUMN IF NOT EXISTS ProductID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DimensionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
+ALTER TABLE tdDimensions ADD COLUMN IF NOT EXISTS IsDevice smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdDevicePartAssignments (AssignmentID integer PRIMARY KEY, DeviceID integer, ProductID integer, VariantID integer NOT NULL DEFAULT 0,
+  IdentGroup integer, Quantity numeric(19,4) NOT NULL DEFAULT 0, DateAdd timestamp, CreationUser varchar(50));
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('SerialNumber', 'Create', 2, 34, 4, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.SerialNumberCreate'),
+  ('SerialNumbers', 'Create', 1, 34, 4, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.SerialNumbersCreate'),
+  ('SalesOrder', 'Save', 2, 34, 4, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.SalesOrderSave'),
+  ('PurchaseOrder', 'Save', 2, 34, 4, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.PurchaseOrderSave');
 CREATE TABLE IF NOT EXISTS tdResources (ResourceID integer PRIMARY KEY);
 ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS TimeModelID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS EntityName varchar(50),
   ADD COLUMN IF NOT EXISTS EntityID integer NOT NULL DEFAULT 0;
@@ -2928,6 +3040,9 @@ CREATE TABLE IF NOT EXISTS tdReminderSourcesPosInterest (ReminderID integer, Ope
   Interest numeric(19,4));
 ALTER TABLE tdReminderResults ADD COLUMN IF NOT EXISTS LevelID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ConditionID integer,
   ADD COLUMN IF NOT EXISTS Language varchar(10), ADD COLUMN IF NOT EXISTS State smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdReminderResultsPos (ReminderID integer, OpenItemID integer, OpenItemSubID integer, DueDate timestamp,
+  ReminderLevel integer NOT NULL DEFAULT 0, Invoiced numeric(19,4) NOT NULL DEFAULT 0, Payed numeric(19,4) NOT NULL DEFAULT 0,
+  InterestDays integer, Interest numeric(19,4), DocumentDate timestamp, DocumentNr varchar(50), OpenItemNr varchar(50));
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('wfSysPrintVarTools.DataFunctions', 'Reminder', 1, 113, 4, 'dorrador.BusinessTasks.OpenItems.Reminders', 'dorrador.BusinessTasks.OpenItems.Reminders.PrintEvent'),
   ('SmartReports', 'LoadDataSource', 2, 113, 4, 'dorrador.BusinessTasks.OpenItems.Reminders', 'dorrador.BusinessTasks.OpenItems.Reminders.PrintEvent')
@@ -2971,6 +3086,9 @@ CREATE FUNCTION wf_text_eq_int(text, integer) RETURNS boolean LANGUAGE sql IMMUT
 CREATE FUNCTION wf_int_eq_text(integer, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS $$ SELECT $1::text = $2 $$;
 CREATE OPERATOR = (LEFTARG = text, RIGHTARG = integer, FUNCTION = wf_text_eq_int);
 CREATE OPERATOR = (LEFTARG = integer, RIGHTARG = text, FUNCTION = wf_int_eq_text);
+-- An approved request stands as an absence of the employee's resource in the planning.
+CREATE TABLE IF NOT EXISTS tdResourceAbsences (AbsenceID integer PRIMARY KEY, ResourceID integer, AllocFrom timestamp, AllocTo timestamp,
+  AbsenceDesc varchar(100), AbsenceTypeID integer NOT NULL DEFAULT 0, EmployeeLeaveRequestsID integer, CalendarID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdAbsenteeismTypes (AbsenteeismTypeID integer PRIMARY KEY, AbsenteeismTypeDesc varchar(100),
   SubstractFromTotal integer NOT NULL DEFAULT 0, IsSpecialLeave smallint NOT NULL DEFAULT 0, IsAbsenceReplacementRequired smallint NOT NULL DEFAULT 0,
   ApprovalChain smallint NOT NULL DEFAULT 0, AutoApprove smallint NOT NULL DEFAULT 0);
@@ -3131,6 +3249,9 @@ CREATE TABLE IF NOT EXISTS tdLiquidityManualValues (SchemaID integer, PosID inte
   Description varchar(255));
 CREATE TABLE IF NOT EXISTS tdLiquidityMethods (MethodID integer PRIMARY KEY, MethodDescription varchar(255), Edition varchar(255),
   BusinessTask varchar(255), BusinessTaskFullName varchar(255));
+INSERT INTO tdLiquidityMethods (MethodID, MethodDescription, Edition, BusinessTask, BusinessTaskFullName) VALUES
+  (24, 'Sammelrechnungsstapel', '', 'dorrador.BusinessTasks.Accounting.AccountingLiquidity', 'dorrador.BusinessTasks.Accounting.AccountingLiquidity.CollectiveInvoiceBatches')
+  ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdLiquidityCalculations (CalcID integer PRIMARY KEY, UserName varchar(50), CalcDescription varchar(255), SchemaID integer,
   LiquidFunds numeric(19,4) NOT NULL DEFAULT 0, AllDivisions smallint NOT NULL DEFAULT 0, "interval" integer NOT NULL DEFAULT 0, StartDate timestamp, FirstDate timestamp);
 CREATE TABLE IF NOT EXISTS tdLiquidityCalcColumns (CalcID integer, ColumnIndex integer, ColumnDescription varchar(255), PRIMARY KEY (CalcID, ColumnIndex));
@@ -3423,7 +3544,8 @@ INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdCMSSites', 1000), ('
 -- the CSV/XML import templates.
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS AccountNumber varchar(50), ADD COLUMN IF NOT EXISTS BankNumber varchar(20),
-  ADD COLUMN IF NOT EXISTS DocumentNumberTag integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ImpersonalAccountID integer NOT NULL DEFAULT 0;
+  ADD COLUMN IF NOT EXISTS DocumentNumberTag integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ImpersonalAccountID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CurrUnit varchar(10);
 ALTER TABLE tdBankDataS ADD COLUMN IF NOT EXISTS BankNumber varchar(20), ADD COLUMN IF NOT EXISTS BankAccountNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdBankAccountImportBatches (BankRecordBatchID integer PRIMARY KEY, UserInitials varchar(50), ImportDate timestamp,
   BankAccountID integer, StatementName varchar(100), DocumentNumber varchar(50), StatementDate timestamp, BatchDesc varchar(50),
@@ -3435,7 +3557,12 @@ CREATE TABLE IF NOT EXISTS tdBankAccountImportRecords (BankRecordID integer PRIM
   RefText1 varchar(35), RefText2 varchar(35), RefText3 varchar(35), RefText4 varchar(35), RefText5 varchar(50), RefText varchar(4000), MemoText varchar(4000),
   PaymentRefInfo varchar(100), CustomerID integer NOT NULL DEFAULT 0, SupplierID integer NOT NULL DEFAULT 0, ImpersonalAccountID integer NOT NULL DEFAULT 0,
   TemplateID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0, BookingRecognition varchar(50), BookingTextID integer NOT NULL DEFAULT 0,
-  CostCenterID integer NOT NULL DEFAULT 0, CostObjectiveID integer NOT NULL DEFAULT 0, SessionID integer NOT NULL DEFAULT 0, Flag integer NOT NULL DEFAULT 0);
+  CostCenterID integer NOT NULL DEFAULT 0, CostObjectiveID integer NOT NULL DEFAULT 0, SessionID integer NOT NULL DEFAULT 0, Flag integer NOT NULL DEFAULT 0,
+  SessionPosID integer NOT NULL DEFAULT 0, BookingTextBank varchar(255));
+CREATE TABLE IF NOT EXISTS tdBookingTexts (BookingTextID integer PRIMARY KEY, BookingText varchar(255));
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxCode integer, ADD COLUMN IF NOT EXISTS TaxKeySuggestion integer;
+CREATE TABLE IF NOT EXISTS tsImportFields (ImportType varchar(50), FieldName varchar(100));
+CREATE TABLE IF NOT EXISTS tsBankNumbers (BankBic varchar(11), BankNumber varchar(20), BankName varchar(100));
 CREATE TABLE IF NOT EXISTS tdBankAccountImportRecordOpenItems (BankRecordID integer, OpenItemID integer, OpenItemType integer NOT NULL DEFAULT 0,
   SplitValuePayed numeric(19,4) NOT NULL DEFAULT 0, CashDiscount numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdImportDetectionGeneral (PropertyName varchar(100) PRIMARY KEY, PropertyValue varchar(255));
@@ -3446,12 +3573,10 @@ CREATE TABLE IF NOT EXISTS tdImportDetectionRules (ImportDetectionRuleID integer
 CREATE TABLE IF NOT EXISTS tdImportDetectionRuleConditions (ImportDetectionRuleID integer, DetectionConditionName varchar(100), SimpleConditionsValue varchar(255),
   UseCondition smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdImportDetectionRuleActions (ImportDetectionRuleID integer, DetectionActionName varchar(100), SimpleActionsValue varchar(255));
-CREATE TABLE IF NOT EXISTS tdImportTemplates (TemplateID integer PRIMARY KEY);
 ALTER TABLE tdImportTemplates ADD COLUMN IF NOT EXISTS TemplateDesc varchar(100), ADD COLUMN IF NOT EXISTS ImportType varchar(50),
   ADD COLUMN IF NOT EXISTS Seperator varchar(5), ADD COLUMN IF NOT EXISTS SeperatorField varchar(5), ADD COLUMN IF NOT EXISTS ContainsHeader smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS DecimalSign varchar(5), ADD COLUMN IF NOT EXISTS TextEncoding integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ChangeSign smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
-CREATE TABLE IF NOT EXISTS tdImportTemplateFields (TemplatePosID integer PRIMARY KEY, TemplateID integer, FieldName varchar(100), OrderIndex integer);
 CREATE TABLE IF NOT EXISTS tdImportXMLTemplates (TemplateID integer PRIMARY KEY, TemplateDesc varchar(100), DefaultNamespace varchar(255));
 INSERT INTO tdImportXMLTemplates (TemplateID, TemplateDesc, DefaultNamespace) VALUES
   (2, 'camt.053.001.02', 'urn:iso:std:iso:20022:tech:xsd:camt.053.001.02'), (3, 'camt.053.001.04', 'urn:iso:std:iso:20022:tech:xsd:camt.053.001.04')
@@ -3479,7 +3604,8 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('TimerService', 'Timer', 1, 2, 3, 'dorrador.BusinessTasks.Reporting.MapReports', 'dorrador.BusinessTasks.Reporting.MapReports.AddressCoordinatesTimerService'),
   ('MapReportMethods', 'GetCoordinatesNominatim', 1, 1, 4, 'Geocoder', 'Geocoder.GeocoderSetting')
 ON CONFLICT DO NOTHING;
--- 050: an impersonal account's own DATEV number and whether DATEV books its tax itself.
+-- 050: an impersonal account's own DATEV number and whether DATEV books its tax itself; the
+-- language codes DATEV gets for a customer's or supplier's language.
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS DatevAccount varchar(20), ADD COLUMN IF NOT EXISTS DatevAutomatic smallint NOT NULL DEFAULT 0;
 
 -- ---------------------------------------------------------------------------------------------
@@ -3645,7 +3771,9 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
 INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES
   (70, 'ChartDiagram', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.ChartDiagram') ON CONFLICT DO NOTHING;
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
-  ('PurchaseOrder', 'Save', 2, 2, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.EventPurchaseOrderSave') ON CONFLICT DO NOTHING;
+  ('PurchaseOrder', 'Save', 2, 2, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.EventPurchaseOrderSave'),
+  ('SalesOrder', 'Save', 2, 105, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.EventSalesOrderSave'),
+  ('SalesOrder', 'Delete', 1, 105, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.EventSalesOrderDelete') ON CONFLICT DO NOTHING;
 INSERT INTO tdCMSContentTypeClasses (ContentTypeClassID, AssemblyName, ClassName) VALUES
   (3101, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.PayPal'),
   (3102, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.ProductAvailability')
@@ -3822,8 +3950,6 @@ INSERT INTO tdWebShopProducts (ProductID) VALUES (9471) ON CONFLICT DO NOTHING;
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdPriceLists ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdDiscountLists ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
-CREATE TABLE IF NOT EXISTS tdPriceListProducts (PriceListID integer NOT NULL, ProductID integer NOT NULL, VariantID integer NOT NULL DEFAULT 0,
-  Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0);
 ALTER TABLE tdPriceListProducts ADD COLUMN IF NOT EXISTS PriceID integer;
 CREATE TABLE IF NOT EXISTS tdDiscountListProducts (DiscountID integer PRIMARY KEY, DiscountListID integer, ProductID integer,
   VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0);
@@ -3970,7 +4096,8 @@ INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, AddressI
 -- processing rows it writes once a mail is saved; sales order 7901 of address 7901 to mail.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdMailTemplates (MailTemplateID integer PRIMARY KEY, MailTemplateFrom varchar(255),
-  CreateContact smallint NOT NULL DEFAULT 0, ContactDesc varchar(255), ContactResult varchar(100), ContactTopic varchar(100), ContactType varchar(100));
+  CreateContact smallint NOT NULL DEFAULT 0, ContactDesc varchar(255), ContactResult varchar(100), ContactTopic varchar(100), ContactType varchar(100),
+  IsSignature smallint NOT NULL DEFAULT 0, MailTemplateName varchar(255));
 CREATE TABLE IF NOT EXISTS tdWorkflowRuleProcessings (ProcessingID integer PRIMARY KEY, RuleID integer, ProcessingDate timestamp,
   EntityID integer NOT NULL DEFAULT 0, RecordID integer NOT NULL DEFAULT 0);
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS DeliveryAddressID integer NOT NULL DEFAULT 0,
@@ -4063,7 +4190,6 @@ CREATE TABLE IF NOT EXISTS tdebayItems (ItemID varchar(50) NOT NULL, Transaction
   Paid smallint NOT NULL DEFAULT 0, Shipped smallint NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0,
   SendFeedback smallint NOT NULL DEFAULT 0);
 -- The memo properties (tokens, invoice text) the eBay settings read.
-CREATE TABLE IF NOT EXISTS tdGeneralPropertiesMemo (PropertyName varchar(100) PRIMARY KEY, PropertyMemo text);
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('ebayResetProductAvailable', 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.ProcessResetProductAvailable', 50)
 ON CONFLICT DO NOTHING;
@@ -4153,7 +4279,6 @@ INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, Country) VALUES (1401,
 INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID) VALUES (1401, 1401, 'K-1401', 'EUR', 0, 1, 'DE', 1401) ON CONFLICT DO NOTHING;
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Template_WebShopCustomer', '1401') ON CONFLICT DO NOTHING;
 -- The EU countries where a new buyer's taxation follows his VAT id.
-CREATE TABLE IF NOT EXISTS tdTaxEUCountries (CountryID varchar(10) PRIMARY KEY);
 -- Web orders of shop 14 become sales orders of type 2 ('Auftrag', shop property 38).
 INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 38, '2') ON CONFLICT DO NOTHING;
 -- Extra order-mail recipients by product number prefix or product group.
@@ -4220,6 +4345,47 @@ CREATE TABLE IF NOT EXISTS tdMarketingActivityAddresses (ActivityID integer, Add
   EMail varchar(100), Status varchar(255));
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('SendSerieMail', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SendSerieMail', 50) ON CONFLICT DO NOTHING;
+-- 104's other handlers by the events raised for them: the CRM contact of a mail (MailTools
+-- AddContact, after; a saved mail's sender, Mail SaveInfo), the newsletter's own placeholders;
+-- the dynamic target groups a target group names (tsDynamicTargetGroups, their settings in Params).
+ALTER TABLE tdMarketingTargetGroupsDynamic ADD COLUMN IF NOT EXISTS IsMandatory smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Params text;
+CREATE TABLE IF NOT EXISTS tdMarketingTargetGroupContacts (TargetGroupID integer, AddressID integer, ContactID integer);
+ALTER TABLE tdSalesContacts ADD COLUMN IF NOT EXISTS ActivityID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CRMEvent integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesProject integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS OpportunityID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ReferenceSalesOrderID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferencePurchaseOrderID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdSalesContactResults ADD COLUMN IF NOT EXISTS FollowUpPeriod integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MarketingScore integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TaskTeamID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TaskUserInitials varchar(50);
+ALTER TABLE tdSalesContactTypes ADD COLUMN IF NOT EXISTS MarketingScore integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsDynamicTargetGroups (DynamicGroupName varchar(100) PRIMARY KEY, BusinessComponent varchar(255), BusinessTaskFullName varchar(255));
+INSERT INTO tsDynamicTargetGroups (DynamicGroupName, BusinessComponent, BusinessTaskFullName) VALUES
+  ('AddressAttributes', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.AddressAttributes'),
+  ('AddressNewsletter', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.AddressNewsletter'),
+  ('ClientsByRegion', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.ClientsByRegion'),
+  ('ContactAttributes', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.ContactAttributes'),
+  ('ContactNewsletter', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.ContactNewsletter'),
+  ('CustomersByPriceList', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.CustomersByPriceList'),
+  ('SalesProductGroups', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesProductGroups'),
+  ('SalesTurnover', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesTurnover')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('MailTools', 'AddContact', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.EventMailTools'),
+  ('Mail', 'SaveInfo', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.MailCreateContact'),
+  ('PlaceHolders', 'SetCustomPlaceholders', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.EventNewsletterPlaceholder')
+  ON CONFLICT DO NOTHING;
+-- 104's mail sequences, checked by the timer service: a sequence's entries (sent AfterDays after an
+-- address's assignment), the assignments and the send log; a sequence with nothing due is checked
+-- again the next day at its StartCheckTime.
+CREATE TABLE IF NOT EXISTS tdMailSequences (MailSequenceID integer PRIMARY KEY, MailSequenceDesc varchar(255), InProcess smallint NOT NULL DEFAULT 0,
+  MaxDays integer NOT NULL DEFAULT 0, StartCheckTime varchar(10), NextCheckDate timestamp);
+CREATE TABLE IF NOT EXISTS tdMailSequenceEntries (MailSequenceEntryID integer PRIMARY KEY, MailSequenceID integer, AfterDays integer NOT NULL DEFAULT 0,
+  MailTemplateID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdMailSequenceAddressAssignments (MailSequenceAssignID integer PRIMARY KEY, MailSequenceID integer, AddressID integer,
+  ContactID integer NOT NULL DEFAULT 0, AssignDate timestamp);
+CREATE TABLE IF NOT EXISTS tdMailSequenceSendLog (MailSequenceEntryID integer, AddressID integer, ContactID integer NOT NULL DEFAULT 0, MailID integer,
+  SendDate timestamp);
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS NoNewsletters smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS NewsletterRegistrationState integer NOT NULL DEFAULT 0;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('TimerService', 'Timer', 1, 104, 3, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.TimerMailSequence') ON CONFLICT DO NOTHING;
 -- 010's transfer of a partner's sales contact (BusinessLink2/TransferSalesContact, ISysEvents2):
 -- the partner by its number, the foreign IDs the contact keeps, the lead's transfer protocol.
 ALTER TABLE tdPartners ADD COLUMN IF NOT EXISTS PartnerNumber varchar(50);
@@ -4262,6 +4428,19 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('BusinessLink2', 'TransferProducts', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferProducts');
 INSERT INTO tsBusinessLinkMethods (MethodName, MethodDesc) VALUES ('TransferProducts', 'Artikel eines Lieferanten') ON CONFLICT DO NOTHING;
 INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (0, 0, 'TransferProducts', '*', -1, -1) ON CONFLICT DO NOTHING;
+-- 010's other partner methods by the names their code checks (BusinessLink, ISysEvents: the open
+-- inventories with their warehouses, an inventory's positions of a warehouse, the counted
+-- quantities saved) or by their class names (BusinessLink2, ISysEvents2, as TransferSalesContact).
+ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS IsClosed smallint NOT NULL DEFAULT 0;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('BusinessLink', 'GetInventories', 1, 1, 3, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.GetInventories'),
+  ('BusinessLink', 'ReadInventory', 1, 1, 3, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.ReadInventory'),
+  ('BusinessLink', 'SaveInventory', 1, 1, 3, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.SaveInventory'),
+  ('BusinessLink2', 'TransferContracts', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferContracts'),
+  ('BusinessLink2', 'TransferProspects', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferProspects'),
+  ('BusinessLink2', 'TransferUserData', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferUserData'),
+  ('BusinessLink2', 'UpdateHosting', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.UpdateHosting')
+  ON CONFLICT DO NOTHING;
 
 -- 118 BusinessTasks.PrintServices: what the print-form export/import reads and writes of a form
 -- and of a section's cells.
