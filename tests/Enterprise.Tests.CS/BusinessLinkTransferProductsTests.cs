@@ -17,6 +17,8 @@ public class BusinessLinkTransferProductsTests
     public void SupplierProductsAreFetchedAndImported()
     {
         var oClientInfo = goSession();
+        // The imported product takes the next product ID: from a range of its own, not a seeded ID.
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdProducts");
         oClientInfo.sAppPath = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web"));
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdProductSupplierPrices WHERE SupplierID=3100001");
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdProductSuppliers WHERE SupplierID=3100001");
