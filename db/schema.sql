@@ -813,6 +813,9 @@ ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAU
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS SalesUnit varchar(50);
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS SalesPriceUnit varchar(50);
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0;
+-- the price groups of product and product group that a price falls back on when the customer has no price of his own
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS PriceGroup varchar(50), ADD COLUMN IF NOT EXISTS PriceMarkup numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdProductGroups ADD COLUMN IF NOT EXISTS PriceGroup varchar(50);
 CREATE TABLE IF NOT EXISTS tdTaxKeys (TaxKey integer PRIMARY KEY);
 ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS TaxGroup integer NOT NULL DEFAULT 0;
 ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS TaxEUCountry varchar(10) NOT NULL DEFAULT '';
@@ -1116,6 +1119,119 @@ INSERT INTO tdCMSBreadCrumbs (ContentID, DelimiterString) VALUES (3, '&gt;');
 INSERT INTO tdCMSMemos (ContentID, ShowLanguage, Memo, FormatID) VALUES (1, 'DE', '<DIV>Willkommen</DIV>', 0), (1, 'EN', '', 0);
 INSERT INTO tdCMSImageGroups (ImageGroupID, ImageGroupName, Height, Width) VALUES (1, 'Logos', '40', '120');
 INSERT INTO tdCMSImages (ContentID, ShowLanguage, Image, Tooltip, ImageGroupID) VALUES (2, 'DE', 'logo.png', 'Logo', 1);
+-- 030/031 content types: each class (tdCMSContentTypeClasses 3001-3027) with a content type of the
+-- same number and the table of its settings per content (ContentID). The form fields (checkbox,
+-- option, input, text area, combo, button) name a field of the site type (tdCMSSiteTypeFields).
+INSERT INTO tdCMSContentTypeClasses (ContentTypeClassID, AssemblyName, ClassName) VALUES
+  (3001, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.BackgroundPage'),
+  (3002, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.BestSellerPage'),
+  (3003, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ButtonPage'),
+  (3004, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.CalenderPage'),
+  (3005, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.CheckboxPage'),
+  (3006, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ComboPage'),
+  (3007, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.DetailLayoutPage'),
+  (3008, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.EventPage'),
+  (3009, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ExtendedListPage'),
+  (3010, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.FlashPage'),
+  (3011, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.InputPage'),
+  (3012, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.LinkPage'),
+  (3013, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ListPage'),
+  (3014, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ListSortPage'),
+  (3015, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.MemoPage'),
+  (3016, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.MenuPage'),
+  (3017, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.OptionPage'),
+  (3018, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ProductCatalogPage'),
+  (3019, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.SQLPage'),
+  (3020, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ShoppingCartInfoPage'),
+  (3021, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.TabPage'),
+  (3022, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.TreeviewPage'),
+  (3023, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.GroupMenuPage'),
+  (3024, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.ImageListPage'),
+  (3025, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.Map24Link'),
+  (3026, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.RSSFeed'),
+  (3027, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.PageNavigation');
+INSERT INTO tdCMSContentTypes (ContentTypeID, ContentTypeName, ContentTypeClassID) VALUES
+  (3001, 'Background', 3001),
+  (3002, 'BestSeller', 3002),
+  (3003, 'Button', 3003),
+  (3004, 'Calender', 3004),
+  (3005, 'Checkbox', 3005),
+  (3006, 'Combo', 3006),
+  (3007, 'DetailLayout', 3007),
+  (3008, 'Event', 3008),
+  (3009, 'ExtendedList', 3009),
+  (3010, 'Flash', 3010),
+  (3011, 'Input', 3011),
+  (3012, 'Link', 3012),
+  (3013, 'List', 3013),
+  (3014, 'ListSort', 3014),
+  (3015, 'Memo', 3015),
+  (3016, 'Menu', 3016),
+  (3017, 'Option', 3017),
+  (3018, 'ProductCatalog', 3018),
+  (3019, 'SQL', 3019),
+  (3020, 'ShoppingCartInfo', 3020),
+  (3021, 'Tab', 3021),
+  (3022, 'Treeview', 3022),
+  (3023, 'GroupMenu', 3023),
+  (3024, 'ImageList', 3024),
+  (3025, 'Map24Link', 3025),
+  (3026, 'RSSFeed', 3026),
+  (3027, 'PageNavigation', 3027);
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypeFields (SiteTypeFieldID integer PRIMARY KEY, SiteTypeID integer NOT NULL DEFAULT 0, InternalName varchar(100),
+  FieldDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSCheckboxs (ContentID integer PRIMARY KEY, SiteTypeFieldID integer NOT NULL DEFAULT 0, NameIndividual varchar(100), InternalNameExtensionStatus varchar(50),
+  Script text, ScriptInclude varchar(255), ValueField varchar(255), ValueFix varchar(255), TabIndex varchar(10), FormatID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSOptions (ContentID integer PRIMARY KEY, SiteTypeFieldID integer NOT NULL DEFAULT 0, NameIndividual varchar(100), InternalNameExtensionStatus varchar(50),
+  Script text, ScriptInclude varchar(255), ValueField varchar(255), ValueFix varchar(255), TabIndex varchar(10), FormatID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSInputs (ContentID integer PRIMARY KEY, SiteTypeFieldID integer NOT NULL DEFAULT 0, NameIndividual varchar(100), InternalNameExtensionStatus varchar(50),
+  Script text, ScriptInclude varchar(255), ValueField varchar(255), ValueFix varchar(255), TabIndex varchar(10), FormatID integer NOT NULL DEFAULT 0,
+  Password smallint NOT NULL DEFAULT 0, MaxLength varchar(10), InputSize varchar(10), Hidden smallint NOT NULL DEFAULT 0, FileUpload smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSTextAreas (ContentID integer PRIMARY KEY, SiteTypeFieldID integer NOT NULL DEFAULT 0, NameIndividual varchar(100), InternalNameExtensionStatus varchar(50),
+  Script text, ScriptInclude varchar(255), ValueField varchar(255), ValueFix varchar(255), TabIndex varchar(10), FormatID integer NOT NULL DEFAULT 0,
+  MemoCols varchar(10), MemoRows varchar(10));
+CREATE TABLE IF NOT EXISTS tdCMSCombo (ContentID integer PRIMARY KEY, SiteTypeFieldID integer NOT NULL DEFAULT 0, NameIndividual varchar(100), InternalNameExtensionStatus varchar(50),
+  Script text, ScriptInclude varchar(255), ValueField varchar(255), ValueFix varchar(255), TabIndex varchar(10), FormatID integer NOT NULL DEFAULT 0,
+  Combo varchar(255), ListDesc varchar(255), ListValue varchar(255), Param varchar(255), NullAllowed smallint NOT NULL DEFAULT 0, NullEntry varchar(255),
+  ParamStatusID integer NOT NULL DEFAULT 0, EncryptStatusID integer NOT NULL DEFAULT 0, UserCombo varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSButtons (ContentID integer PRIMARY KEY, SiteTypeFieldID integer NOT NULL DEFAULT 0, NameIndividual varchar(100), InternalNameExtensionStatus varchar(50),
+  Script text, ScriptInclude varchar(255), ValueField varchar(255), ValueFix varchar(255), TabIndex varchar(10), FormatID integer NOT NULL DEFAULT 0,
+  ButtonDesc varchar(255), ActionType integer NOT NULL DEFAULT 0, onClickEvent integer NOT NULL DEFAULT 0, TargetSite integer NOT NULL DEFAULT 0,
+  TargetSiteGroup integer NOT NULL DEFAULT 0, TargetField varchar(255), ReturnStatus integer NOT NULL DEFAULT 0, PopupLeft varchar(10), PopupTop varchar(10),
+  PopupWidth varchar(10), PopupHeight varchar(10), ChangeSSL smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSCalender (ContentID integer PRIMARY KEY, FieldFormatID integer NOT NULL DEFAULT 0, FieldLastMonthFormatID integer NOT NULL DEFAULT 0,
+  WithDetails integer NOT NULL DEFAULT 0, ShowType integer NOT NULL DEFAULT 0, DetailDaySiteID integer NOT NULL DEFAULT 0, DetailDaySiteGroupID integer NOT NULL DEFAULT 0,
+  DetailPlanSiteID integer NOT NULL DEFAULT 0, DetailPlanSiteGroupID integer NOT NULL DEFAULT 0, DayStatusID integer NOT NULL DEFAULT 0, DefaultDayStatus timestamp,
+  WeekFormatID integer NOT NULL DEFAULT 0, ResourceIDs varchar(255), CalenderType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSLinks (ContentID integer PRIMARY KEY, NewWindow smallint NOT NULL DEFAULT 0, LinkText varchar(255), Param varchar(255),
+  TargetLanguage varchar(10), ShowMode varchar(20), TargetType varchar(50), StatusValue varchar(255), SelectedStatusValue varchar(255),
+  FormatID integer NOT NULL DEFAULT 0, SelectedFormatID integer NOT NULL DEFAULT 0, ChangeSSL smallint NOT NULL DEFAULT 0, ScriptInclude varchar(255), Script text,
+  TargetSiteGroupID integer NOT NULL DEFAULT 0, TargetSiteID integer NOT NULL DEFAULT 0, SiteTypeFieldID integer NOT NULL DEFAULT 0,
+  SiteTypeLayoutID integer NOT NULL DEFAULT 0, StatusValueStatusID integer NOT NULL DEFAULT 0, UseContentContextTranslation smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSLinkStatus (ContentID integer, StatusID integer, StatusValue varchar(255), RelatedStatusID integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (ContentID, StatusID));
+ALTER TABLE tdCMSImages ADD COLUMN IF NOT EXISTS Align varchar(20), ADD COLUMN IF NOT EXISTS VSpace varchar(10), ADD COLUMN IF NOT EXISTS HSpace varchar(10);
+CREATE TABLE IF NOT EXISTS tdCMSSQL (ContentID integer PRIMARY KEY, SQLTable varchar(100), SQLTableFields varchar(255), SQLTableFieldsClause varchar(255),
+  SQLTableFieldsClauseStatus integer NOT NULL DEFAULT 0, FreeClause varchar(1000), FieldAggregation varchar(20), ActionType integer NOT NULL DEFAULT 0,
+  ActionStatusID integer NOT NULL DEFAULT 0, DefaultValue varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSTreeview (ContentID integer PRIMARY KEY, TreeSource varchar(50), TreeType varchar(50), TargetStatus integer NOT NULL DEFAULT 0,
+  ClauseStatus integer NOT NULL DEFAULT 0, ShowLines integer NOT NULL DEFAULT 0, ImageOpen integer NOT NULL DEFAULT 0, ImageClose integer NOT NULL DEFAULT 0,
+  TargetSiteGroupID integer NOT NULL DEFAULT 0, TargetSiteID integer NOT NULL DEFAULT 0, IDStatus integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSRSSFeeds (ContentID integer PRIMARY KEY, RSSURL varchar(1000), RSSRecords integer NOT NULL DEFAULT 0,
+  FormatID integer NOT NULL DEFAULT 0, FormatIDTitle integer NOT NULL DEFAULT 0, FormatIDDesc integer NOT NULL DEFAULT 0, FormatIDLink integer NOT NULL DEFAULT 0,
+  LayoutID integer NOT NULL DEFAULT 0, AlternativeText varchar(255));
+-- Two pages of issue 30's tries and tests: site 30001 with a checkbox, an input and a link that
+-- carries product 3000002 in status 3000 to site 30002, whose SQL content shows that product's name.
+INSERT INTO tdCMSSiteTypeFields (SiteTypeFieldID, SiteTypeID, InternalName) VALUES (30001, 1, 'chkNews'), (30002, 1, 'txtMenge');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30001, 'Produktwahl', 1, 1), (30002, 'Produkt', 1, 1);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30001, 'Neuigkeiten', 3005), (30002, 'Menge', 3011), (30003, 'Zum Teller', 3012),
+  (30004, 'Artikelname', 3019);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30001, 30001, 1), (30001, 30002, 2), (30001, 30003, 3), (30002, 30004, 1);
+INSERT INTO tdCMSCheckboxs (ContentID, SiteTypeFieldID, ValueFix) VALUES (30001, 30001, 'on');
+INSERT INTO tdCMSInputs (ContentID, SiteTypeFieldID, ValueFix, MaxLength) VALUES (30002, 30002, '1', '5');
+INSERT INTO tdCMSLinks (ContentID, LinkText, TargetType, TargetSiteID, TargetSiteGroupID) VALUES (30003, 'Teller', 'CMSStatus2', 30002, 1);
+INSERT INTO tdCMSLinkStatus (ContentID, StatusID, StatusValue) VALUES (30003, 3000, '3000002');
+INSERT INTO tdCMSSQL (ContentID, SQLTable, SQLTableFields, SQLTableFieldsClause, SQLTableFieldsClauseStatus) VALUES (30004, 'tdProducts', 'Name1', 'ProductID', 3000);
 -- 024 CRM event sign-up: site type 2 (class 32) names the add-in; site 3 is its page (layout 2).
 CREATE TABLE IF NOT EXISTS tdCRMEvents (CRMEventID integer PRIMARY KEY, CRMEventName varchar(255), CRMEventCity varchar(100), CRMEventDate timestamp,
   CRMEventManager varchar(50), CRMEventDateTo timestamp);
@@ -1166,7 +1282,6 @@ CREATE TABLE IF NOT EXISTS tdCMSSiteTypeDynamicForms (SiteTypeID integer PRIMARY
   EventName varchar(100), TargetSubmitSiteID2 integer NOT NULL DEFAULT 0, TargetSubmitSiteGroupID2 integer NOT NULL DEFAULT 0,
   ReadRecordField varchar(100), GlobalFields text, ClearAfterSubmit smallint NOT NULL DEFAULT 0, StatusFields text);
 CREATE TABLE IF NOT EXISTS tdCMSContentTypeSiteTypes (ContentTypeID integer, SiteTypeID integer, PRIMARY KEY (ContentTypeID, SiteTypeID));
-CREATE TABLE IF NOT EXISTS tdCMSCheckboxs (ContentID integer PRIMARY KEY, NameIndividual varchar(100));
 CREATE TABLE IF NOT EXISTS tdCMSContactRequests (RequestID integer PRIMARY KEY, Name varchar(100), EMail varchar(255), Message text);
 INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID, AssemblyName, ClassName) VALUES
   (5, 'Kontaktformular', 19, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddinDynamicForm', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddinDynamicForm.DynamicForm');
@@ -1451,7 +1566,8 @@ ALTER TABLE tdWarehouses ADD COLUMN IF NOT EXISTS AllowNegative integer NOT NULL
   ADD COLUMN IF NOT EXISTS WarehouseType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehousePrio integer NOT NULL DEFAULT 0;
 ALTER TABLE tdProductStockInfo ADD COLUMN IF NOT EXISTS MainWarehouse integer, ADD COLUMN IF NOT EXISTS Stock numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdProductTypes (ProductTypeID integer PRIMARY KEY, ProductTypeDesc varchar(100), IsStock smallint NOT NULL DEFAULT -1);
-CREATE TABLE IF NOT EXISTS tdDivisions (DivisionID integer PRIMARY KEY, MenuText varchar(100), MenuColor varchar(50), DefaultWarehouse integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDivisions (DivisionID integer PRIMARY KEY, MenuText varchar(100), MenuColor varchar(50), DefaultWarehouse integer NOT NULL DEFAULT 0,
+  PricelistID integer NOT NULL DEFAULT 0, DiscountlistID integer NOT NULL DEFAULT 0);
 INSERT INTO tdDivisions (DivisionID) VALUES (1) ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdWarehouseTypes (WarehouseTypeID integer PRIMARY KEY, WarehouseTypeDesc varchar(100),
   HasStocks smallint NOT NULL DEFAULT -1, Blocked smallint NOT NULL DEFAULT 0, WithSubWarehouses integer NOT NULL DEFAULT 0);
@@ -2798,6 +2914,16 @@ INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (29, 
 INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (29, 'Artikel', 1, 29, 29), (291, 'Bestellen', 1, 291, 291);
 INSERT INTO tdCMSSiteTypeShoppingCartAdd (SiteTypeID, AddQuantity) VALUES (29, -1);
 INSERT INTO tdCMSSiteTypeShoppingCartCreateOrder (SiteTypeID, OrderTypeID) VALUES (291, 2);
+-- 032 keeps the cart of a visitor (tdCMSGeneralProperties SaveShoppingCart = 1: of a visitor with an
+-- address) in these rows; with 0 it clears them and keeps the cart in the client value.
+CREATE TABLE IF NOT EXISTS tdCMSShoppingCarts (ShoppingCartID integer PRIMARY KEY, CreationDate timestamp, AddressID integer NOT NULL DEFAULT 0,
+  CompleteInfo text);
+CREATE TABLE IF NOT EXISTS tdCMSShoppingCartPos (PosID integer PRIMARY KEY, ShoppingCartID integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0,
+  VariantID integer NOT NULL DEFAULT 0, Quantity numeric(18,4) NOT NULL DEFAULT 0, CompletePosInfo text);
+-- two products of the shop (issue 30's tries and tests: 3000001, 3000002)
+INSERT INTO tdProducts (ProductID, ProductNumber, Name1, ProductGroup, BaseUnit, SalesUnit, ProductType, Taxation) VALUES
+  (3000001, 'P-3000001', 'Tasse', 'Waren', 'Stk', 'Stk', 1, 1), (3000002, 'P-3000002', 'Teller', 'Waren', 'Stk', 'Stk', 1, 1);
+INSERT INTO tdWebShopProducts (ProductID) VALUES (3000001), (3000002);
 
 -- ---------------------------------------------------------------------------------------------
 -- 038 Manufacturing.ProductionOrders: a production order made from the bill of materials of
@@ -3614,8 +3740,10 @@ INSERT INTO tdWebShopPaymentConditions (WebShopID, ConditionID) VALUES (14, 1401
 CREATE TABLE IF NOT EXISTS tsWebshopLog (ClientID varchar(50) NOT NULL, LoginDate timestamp NOT NULL, WebshopID integer NOT NULL DEFAULT 0,
   CustomerID integer NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0);
 INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, Country) VALUES (1401, 'A-1401', 'Webshop-Vorlage', 'DE') ON CONFLICT DO NOTHING;
-INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID) VALUES (1401, 1401, 'K-1401', 'EUR', 0, 1, 'DE', 1401) ON CONFLICT DO NOTHING;
+INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID, PaymentConditions) VALUES (1401, 1401, 'K-1401', 'EUR', 0, 1, 'DE', 1401, 1401) ON CONFLICT DO NOTHING;
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Template_WebShopCustomer', '1401') ON CONFLICT DO NOTHING;
+-- The prices of the CMS shop's products 3000001 and 3000002 (029) for buyers copied from it.
+INSERT INTO tdPriceListProducts (PriceListID, ProductID, VariantID, Quantity, Price) VALUES (1401, 3000001, 0, 0, 4.5), (1401, 3000002, 0, 0, 7) ON CONFLICT DO NOTHING;
 -- The EU countries where a new buyer's taxation follows his VAT id.
 CREATE TABLE IF NOT EXISTS tdTaxEUCountries (CountryID varchar(10) PRIMARY KEY);
 -- Web orders of shop 14 become sales orders of type 2 ('Auftrag', shop property 38).

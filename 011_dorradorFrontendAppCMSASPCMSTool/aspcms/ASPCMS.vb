@@ -32,13 +32,25 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
             wfiLayout_Email
         End Enum
 
-        ''' <summary>Marks around layout parts shown only with the right to add, change or only read.</summary>
-        Public Const wfCommentPermissionNewStart As String = "<!--wfPermissionNew-->"
-        Public Const wfCommentPermissionNewEnd As String = "<!--/wfPermissionNew-->"
-        Public Const wfCommentPermissionChangeStart As String = "<!--wfPermissionChange-->"
-        Public Const wfCommentPermissionChangeEnd As String = "<!--/wfPermissionChange-->"
-        Public Const wfCommentPermissionReadOnlyStart As String = "<!--wfPermissionReadOnly-->"
-        Public Const wfCommentPermissionReadOnlyEnd As String = "<!--/wfPermissionReadOnly-->"
+        ''' <summary>Marks around layout parts (the form field named) shown only with the right to add, change or only read.</summary>
+        Public Shared Function wfCommentPermissionNewStart(Optional ByVal sName As String = "") As String
+            Return "<!--wfPermissionNew:" & sName & "-->"
+        End Function
+        Public Shared Function wfCommentPermissionNewEnd(Optional ByVal sName As String = "") As String
+            Return "<!--/wfPermissionNew:" & sName & "-->"
+        End Function
+        Public Shared Function wfCommentPermissionChangeStart(Optional ByVal sName As String = "") As String
+            Return "<!--wfPermissionChange:" & sName & "-->"
+        End Function
+        Public Shared Function wfCommentPermissionChangeEnd(Optional ByVal sName As String = "") As String
+            Return "<!--/wfPermissionChange:" & sName & "-->"
+        End Function
+        Public Shared Function wfCommentPermissionReadOnlyStart(Optional ByVal sName As String = "") As String
+            Return "<!--wfPermissionReadOnly:" & sName & "-->"
+        End Function
+        Public Shared Function wfCommentPermissionReadOnlyEnd(Optional ByVal sName As String = "") As String
+            Return "<!--/wfPermissionReadOnly:" & sName & "-->"
+        End Function
         Public Const wfRefreshKey As String = "$RefreshKey$"
         Public Const wfRealCrLf As String = Microsoft.VisualBasic.ControlChars.CrLf
 

@@ -7,7 +7,7 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
     ''' <summary>
     ''' Functions of the page engine for the content types and add-ins. Status values are the
     ''' visitor's numbered values (negative numbers are the engine's own: -7 catalog, -8 product,
-    ''' -9 position ...), kept in oCMSInfos as "Status" and the number; values set for a link go
+    ''' -9 position ...), kept in oCMSInfos as "Status_" and the number (as 030's SQL content reads it); values set for a link go
     ''' into the next link built and are cleared with gStatusLinkClear.
     ''' </summary>
     Partial Public Module ASPCMSFunctions
@@ -19,7 +19,7 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
                 If bRemoveLinkValue Then oInfo.colLinkStatus.gbRemoveProperty(sKey)
                 Return sValue
             End If
-            Return oInfo.oCMSInfos.sProp("Status" & sKey, "")
+            Return oInfo.oCMSInfos.sProp("Status_" & sKey, "")
         End Function
 
         Public Function glStatusGetValue(ByVal oInfo As ASPCMSInfo, ByVal lStatusID As Integer, Optional ByVal bLinkValue As Boolean = False) As Integer
@@ -27,7 +27,7 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
         End Function
 
         Public Function gbStatusSetValue(ByVal oInfo As ASPCMSInfo, ByVal lStatusID As Integer, ByVal vntValue As Object) As Boolean
-            oInfo.oCMSInfos.Prop("Status" & lStatusID) = gsCStr(vntValue)
+            oInfo.oCMSInfos.Prop("Status_" & lStatusID) = gsCStr(vntValue)
             Return True
         End Function
 
@@ -64,11 +64,6 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
         ''' <summary>Link to a site with the status values set for it; lFormatID formats the anchor.</summary>
         Public Function gsGetLink(ByVal oInfo As ASPCMSInfo, ByVal sText As String, ByVal lSiteID As Integer, ByVal lGroupID As Integer, ByVal lFormatID As Integer, Optional ByVal bSSL As Boolean = False, Optional ByVal sScript As String = "") As String
             Dim sHref As String = gsActionCMS(oInfo, lSiteID, lGroupID, bSSL OrElse oInfo.bSSL)
-            For i As Integer = 0 To oInfo.colLinkStatus.lPropertyCount - 1
-                With oInfo.colLinkStatus.oProperty(i)
-                    sHref &= "&S" & .sName.Replace("-", "_") & "=" & HttpUtility.UrlEncode(gsCStr(.vntValue))
-                End With
-            Next
             gAddLink(oInfo, lGroupID, lSiteID)
             Return "<A HREF=""" & sHref & """ " & If(sScript = "", "", "ONCLICK=""" & sScript & """ ") & oInfo.oFormat.sGetFormat(oInfo, lFormatID) & ">" & sText & "</A>"
         End Function
@@ -106,9 +101,9 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
 
         ''' <summary>Takes out the permission marks of the kinds asked for, keeping what they enclose.</summary>
         Public Function gsClearPermission(ByVal oInfo As ASPCMSInfo, ByVal lRight As Integer, ByVal sText As String, Optional ByVal bNew As Boolean = True, Optional ByVal bChange As Boolean = True, Optional ByVal bReadOnly As Boolean = True) As String
-            If bNew Then sText = sText.Replace(ASPCMSInfo.wfCommentPermissionNewStart, "").Replace(ASPCMSInfo.wfCommentPermissionNewEnd, "")
-            If bChange Then sText = sText.Replace(ASPCMSInfo.wfCommentPermissionChangeStart, "").Replace(ASPCMSInfo.wfCommentPermissionChangeEnd, "")
-            If bReadOnly Then sText = sText.Replace(ASPCMSInfo.wfCommentPermissionReadOnlyStart, "").Replace(ASPCMSInfo.wfCommentPermissionReadOnlyEnd, "")
+            If bNew Then sText = System.Text.RegularExpressions.Regex.Replace(sText, "<!--/?wfPermissionNew:[^>]*-->", "")
+            If bChange Then sText = System.Text.RegularExpressions.Regex.Replace(sText, "<!--/?wfPermissionChange:[^>]*-->", "")
+            If bReadOnly Then sText = System.Text.RegularExpressions.Regex.Replace(sText, "<!--/?wfPermissionReadOnly:[^>]*-->", "")
             Return sText
         End Function
 

@@ -24,6 +24,12 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
                     If sKey IsNot Nothing Then oInfo.colFormParameter.Add(New ASPCMSParameter(sKey, oInfo.oRequest.Form.GetValues(sKey)), sKey)
                 Next
             End If
+            ' The status values a link carries (gsGetLink: S and the status number, "_" for "-").
+            If oInfo.oRequest IsNot Nothing Then
+                For Each sKey As String In oInfo.oRequest.QueryString.AllKeys
+                    If sKey IsNot Nothing AndAlso sKey.StartsWith("S") AndAlso Integer.TryParse(sKey.Substring(1).Replace("_", "-"), Nothing) Then ASPCMSFunctions.gbStatusSetValue(oInfo, CInt(sKey.Substring(1).Replace("_", "-")), oInfo.oRequest.QueryString(sKey))
+                Next
+            End If
             Return msBuildPage(oInfo, lSiteID, lGroupID, True)
         End Function
 
@@ -72,6 +78,9 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
                 Loop
             End If
 
+            ' The form fields' permission marks: what is shown only read-only goes where the visitor may change the site.
+            If ASPCMSFunctions.gbCheckPermission(oInfo, lSiteID, 5100, BusinessTasks.CMS.CMSPermissions.Permission.wfEmumCMSRights.wfInsert) Then sHTML = System.Text.RegularExpressions.Regex.Replace(sHTML, "<!--wfPermissionReadOnly:([^>]*)-->.*?<!--/wfPermissionReadOnly:\1-->", "", System.Text.RegularExpressions.RegexOptions.Singleline)
+            sHTML = ASPCMSFunctions.gsClearPermission(oInfo, 2, sHTML)
             If oAddIn IsNot Nothing Then oAddIn.gbRunAction(oInfo, True)
             If Not oInfo.bNoFormTag Then
                 ' The posted form names the layout of its site type class, which the add-ins read back.

@@ -36,9 +36,15 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
     End Class
 
     Public Module ASPCMSFunctions
-        ''' <summary>Link to a CMS site or site group, with the cache tokens of oInfo.</summary>
+        ''' <summary>Link to a CMS site or site group, with the cache tokens of oInfo and the status values set for the next link (gStatusLinkSet: S and the status number, "_" for "-").</summary>
         Public Function gsActionCMS(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ByVal lGroupID As Integer, Optional ByVal bSSL As Boolean = False) As String
-            Return If(bSSL, oInfo.sWebPageRootSSL, oInfo.sWebPageRoot) & "/CMS/CMS.aspx?ClientID=" & oInfo.wfCacheClientID & "&SiteID=" & lSiteID & "&GroupID=" & lGroupID
+            Dim sHref As String = If(bSSL, oInfo.sWebPageRootSSL, oInfo.sWebPageRoot) & "/CMS/CMS.aspx?ClientID=" & oInfo.wfCacheClientID & "&SiteID=" & lSiteID & "&GroupID=" & lGroupID
+            For i As Integer = 0 To oInfo.colLinkStatus.lPropertyCount - 1
+                With oInfo.colLinkStatus.oProperty(i)
+                    sHref &= "&S" & .sName.Replace("-", "_") & "=" & System.Web.HttpUtility.UrlEncode(gsCStr(.vntValue))
+                End With
+            Next
+            Return sHref
         End Function
     End Module
 

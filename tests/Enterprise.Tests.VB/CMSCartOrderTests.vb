@@ -1,0 +1,36 @@
+Imports Xunit
+Imports dorrador.Sys.Data
+Imports dorrador.FrontendApp.CMS.ASPCMS
+
+' 029/032 CMS shopping cart, as a visitor without an account uses it: two products into the cart
+' (site 29), then the order (site 291), for which a customer is copied from the web-shop template.
+Public Class CMSCartOrderTests
+
+    Private Shared Sub mPost(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ParamArray asFields() As String)
+        oInfo.colFormParameter = New dorrador.Sys.Tools.Collection
+        For i = 0 To asFields.Length - 1 Step 2
+            oInfo.colFormParameter.Add(New ASPCMSParameter(asFields(i), {asFields(i + 1)}), asFields(i))
+        Next
+        ASPCMSMain.gsGetPage(oInfo, lSiteID, 1)
+    End Sub
+
+    <Fact>
+    Public Sub TwoProductsOfTheCartBecomeTwoPositionsOfTheOrderOfANewCustomer()
+        Dim oInfo = CMSTests.goCMSInfo()
+        Dim oClientInfo = oInfo.oClientInfo
+        ClientValues.gbClearClientValue(oClientInfo, "Portal_ShoppingCart")
+        Dim lBefore = DataMethods.glGetDBValue(oClientInfo, "MaxRecordID", "tsRecordIDs", "TableName='tdSalesOrders'")
+
+        mPost(oInfo, 29, "FormSiteTypeClass17", "29", "cmdShoppingCartAdd", "OK", "txtCartQuantityAdd3000001_0", "2", "txtCartQuantityAdd3000002_0", "5")
+        Assert.Equal(2, dorrador.BusinessTasks.CMS.CMSShoppingCart.ShoppingCartFunctions.glGetPositions(oClientInfo))
+
+        mPost(oInfo, 291, "FormSiteTypeClass20", "291", "cmdShoppingCartCreateOrder", "OK")
+        Dim lOrderID = DataMethods.glGetDBValue(oClientInfo, "MaxRecordID", "tsRecordIDs", "TableName='tdSalesOrders'")
+        Assert.True(lOrderID > lBefore)
+        Dim lCustomerID = DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdSalesOrders", "OrderID=" & lOrderID)
+        Assert.NotEqual(1401, lCustomerID)
+        Assert.Equal(1401, DataMethods.glGetDBValue(oClientInfo, "PaymentConditions", "tdCustomers", "CustomerID=" & lCustomerID))
+        Assert.Equal(2D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" & lOrderID & " AND ProductID=3000001"))
+        Assert.Equal(7D, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdSalesOrderPos", "OrderID=" & lOrderID & " AND ProductID=3000002"))
+    End Sub
+End Class
