@@ -1994,6 +1994,67 @@ INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) 
 INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
   (30, 1, 3, 0, 1, 'AccountMenu', 811), (71, 1, 7, 0, 1, 'Reorder', 841), (72, 1, 7, 0, 2, 'TaxSum', 842) ON CONFLICT DO NOTHING;
 INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (72, 'CartType', '1') ON CONFLICT DO NOTHING;
+-- What they read: the portal's jQuery include (none chosen: the elements add none), the product
+-- images of a shop document, the portal pages of a catalog, a shop's shipment conditions, a coupon's print layouts.
+ALTER TABLE tdWPPortals ADD COLUMN IF NOT EXISTS JQueryInclude integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdWPPortalJQueryIncludes (IncludeID integer PRIMARY KEY, IncludeDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdWebShopProductImages (MainDocumentID integer, ImageDocumentID integer, ImageSizeName varchar(50),
+  PRIMARY KEY (MainDocumentID, ImageDocumentID));
+CREATE TABLE IF NOT EXISTS tdProductCatalogWPPages (PortalID integer, CatalogID integer, PageID integer NOT NULL DEFAULT 0, PRIMARY KEY (PortalID, CatalogID));
+CREATE TABLE IF NOT EXISTS tdWPShopShipmentConditions (ShopID integer, ShipmentCondName varchar(50), PRIMARY KEY (ShopID, ShipmentCondName));
+CREATE TABLE IF NOT EXISTS tdCouponPrintLayouts (CouponID integer, LayoutID integer, IsDefault smallint NOT NULL DEFAULT 0, PRIMARY KEY (CouponID, LayoutID));
+CREATE TABLE IF NOT EXISTS tdWPPictureLists (ElementID integer, OrderIndex integer NOT NULL DEFAULT 0, PicturePath varchar(255));
+CREATE TABLE IF NOT EXISTS tdWPImageSizes (SizeName varchar(50) PRIMARY KEY, InActive smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductCatalogDesc (CatalogID integer, Language varchar(10), CatalogDesc varchar(255), PRIMARY KEY (CatalogID, Language));
+ALTER TABLE tdShipmentConditions ADD COLUMN IF NOT EXISTS ShipmentCondDesc varchar(255), ADD COLUMN IF NOT EXISTS Webshop smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdWebShopProductDocuments ADD COLUMN IF NOT EXISTS Detail smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PosID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdDocuments ADD COLUMN IF NOT EXISTS DocumentDate timestamp;
+-- 081 jQuery and 084 shop elements that no page used yet: their types (8102-8114, 8402-8425) and
+-- a portal page for each (pages 3001 on, elements 30001 on), issue 30's tries.
+INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
+  (8102, 'Accordion', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.Accordion'),
+  (8103, 'AccordionEntry', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.AccordionEntry'),
+  (8104, 'ContentSlider', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ContentSlider'),
+  (8105, 'Fancybox', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.Fancybox'),
+  (8106, 'ListReloader', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ListReloader'),
+  (8107, 'OnlineHelpMenu', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.OnlineHelpMenu'),
+  (8108, 'OnlineHelpTopic', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.OnlineHelpTopic'),
+  (8109, 'ProductCatalogFancybox', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ProductCatalogFancybox'),
+  (8110, 'ProductCatalogMenue', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ProductCatalogMenue'),
+  (8111, 'ProductEasyZoom', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ProductEasyZoom'),
+  (8112, 'ProductFancybox', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ProductFancybox'),
+  (8113, 'ToggleView', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ToggleView'),
+  (8114, 'WPTextFancybox', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.WPTextFancybox'),
+  (8402, 'DeliveryAddressCombo', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.DeliveryAddressCombo'),
+  (8403, 'DeliveryAddressDelete', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.DeliveryAddressDelete'),
+  (8404, 'DeliveryAddressForm', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.DeliveryAddressForm'),
+  (8405, 'FilterTreeCatalogs', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeCatalogs'),
+  (8406, 'FilterTreeContainer', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeContainer'),
+  (8407, 'FilterTreeGroup', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeGroup'),
+  (8408, 'FilterTreeReset', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeReset'),
+  (8409, 'FilterTreeValueCheck', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeValueCheck'),
+  (8410, 'FilterTreeValueScale', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeValueScale'),
+  (8411, 'FilterTreeValueSelect', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeValueSelect'),
+  (8412, 'FilterTreeValueSymbol', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeValueSymbol'),
+  (8413, 'FilterTreeValueText', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeValueText'),
+  (8414, 'ImageShoppingCartPos', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.ImageShoppingCartPos'),
+  (8415, 'ProductSearchPreview', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.ProductSearchPreview'),
+  (8416, 'RatingAVGNumber', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.RatingAVGNumber'),
+  (8417, 'RatingAVGStars', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.RatingAVGStars'),
+  (8418, 'RatingListDataFieldStars', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.RatingListDataFieldStars'),
+  (8419, 'RatingValueCombo', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.RatingValueCombo'),
+  (8420, 'RatingValueInput', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.RatingValueInput'),
+  (8421, 'RatingValueStars', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.RatingValueStars'),
+  (8422, 'SaleCoupons', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.SaleCoupons'),
+  (8423, 'SelectCouponLayout', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.SelectCouponLayout'),
+  (8424, 'ShipmentCosts', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.ShipmentCosts'),
+  (8425, 'ShipmentFree', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.ShipmentFree') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPages (PageID, PortalID, ParentPage, PageIndex, PageDesc, ShowInMenu, CheckRights)
+  SELECT 3000 + ROW_NUMBER() OVER (ORDER BY ElementTypeID), 1, 0, 30, TypeName, 0, 0 FROM tdWPElementTypes WHERE ElementTypeID BETWEEN 8102 AND 8425 ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID)
+  SELECT 30000 + ROW_NUMBER() OVER (ORDER BY ElementTypeID), 1, 3000 + ROW_NUMBER() OVER (ORDER BY ElementTypeID), 0, 1, TypeName, ElementTypeID
+  FROM tdWPElementTypes WHERE ElementTypeID BETWEEN 8102 AND 8425 ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPictureLists (ElementID, OrderIndex, PicturePath) VALUES (30004, 1, 'bilder/tasse.jpg'), (30004, 2, 'bilder/teller.jpg');
 INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (72, 'ValueTextNet', '', '$1 Stk.: $4 MwSt. ($3 %) auf $2')
   ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, SalesUnit, Taxation, Name1) VALUES (9611, 'GS-9611', 'Stk', 'Stk', 1, 'Gutschein')
