@@ -355,7 +355,7 @@ CREATE TABLE tdProducts (
   MainSupplier   integer NOT NULL DEFAULT 0,
   ManufacturerID integer NOT NULL DEFAULT 0
 );
-CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255));
+CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255), ProductGroupDesc varchar(255));
 
 -- ---------------------------------------------------------------------------------------------
 -- Rows: the database, its administrator and one client session as a successful login leaves
