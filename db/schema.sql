@@ -1453,6 +1453,13 @@ CREATE TABLE IF NOT EXISTS tdSmartReportSQLDataSource (SourceName varchar(100) P
   UseForApi smallint NOT NULL DEFAULT 0, SQLFields text, SQLTables text, SQLClause text, SQLOrderBy text, SQLGroupBy text);
 CREATE TABLE IF NOT EXISTS tdSmartReportSQLDataSourceParams (SourceName varchar(100), ParamName varchar(100), CtlType varchar(50), AddClause text,
   PRIMARY KEY (SourceName, ParamName));
+-- The web-shop products entity set (Webshopartikel) and the API connection dialog, whose save
+-- checks login and password, gives the database its API key and hashes the passwords (APIUpdate).
+ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 0;
+ALTER TABLE tsDatabases ADD COLUMN IF NOT EXISTS apiDatabaseKey varchar(50);
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('APIConnections', 'API-Verbindungen', 'APIConnections', -1);
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('APIConnections', 0, 1, 'dorrador.BusinessTasks.Base.RestApi', 'dorrador.BusinessTasks.Base.RestApi.APIUpdate');
 -- 091: keyword reports imported from mails by the rule action ImportAttachment (GoogleKeywordReport).
 CREATE TABLE IF NOT EXISTS tdGoogleImportKeywordReport (ImportID integer PRIMARY KEY, BatchID integer, AdwordDate timestamp, Campain varchar(50),
   AdGroup varchar(50), Keyword varchar(50), Clicks numeric(19,4), Utm_Source varchar(255), Utm_Medium varchar(255), Utm_Term varchar(255),

@@ -123,6 +123,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
             oClasses.Add("PPSZeiteintraege", "PPSZeiteintraege");
             oClasses.Add("Ressource", "Ressource");
             oClasses.Add("DocuvitaAdressen", "DocuvitaAdressen");
+            oClasses.Add("Webshopartikel", "Webshopartikel");
 
 
 

@@ -1,0 +1,65 @@
+using static TestSession;
+using System.Net;
+using System.Net.Http;
+using System.Security.Principal;
+using System.Threading;
+using System.Web.Http;
+using dorrador.BusinessTasks.Base.RestApi;
+using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
+using dorrador.Sys.Data;
+using Newtonsoft.Json.Linq;
+using Xunit;
+using QueryParams = dorrador.Sys.Data.QueryParams;
+
+// 093: the web-shop products entity set (Webshopartikel) by its registration, for an API login
+// whose Products setting is active; the API connection dialog's save (APIUpdate, tsBaseEditUpdates).
+public class RestApi30Tests
+{
+    [Fact]
+    public void WebshopProductsEntitySetListsTheShopsProducts()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tdAPIConnections", "APIConnectionID=3000001");
+        DataMethods2.glDBDelete(oClientInfo, "tdAPIConnectionSettings", "APIConnectionID=3000001");
+        var oParams = new QueryParams("Hash", dorrador.Sys.Data.UserPwd.gsGetPWDHash(oClientInfo, "api30", "geheim30"));
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdAPIConnections (APIConnectionID,LoginName,PasswordHash,Owner) VALUES (3000001,'api30',@Hash,'ADM')", oParams);
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAPIConnectionSettings (APIConnectionID,DataTypeDesc,Active) VALUES (3000001,'Products',-1)");
+        string sSession = "wf00000000-0000-0000-0000-000003000001";
+        var oSession = new QueryParams("NewID", sSession);
+        oSession.AddParam("ClientID", oClientInfo.sClientID);
+        DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tsClients WHERE ClientID=@NewID", oSession);
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tsClients (ClientID,FirstAccess,LastAccess,UserInitials,ClientInfo) " +
+            "SELECT @NewID,FirstAccess,GETDATE(),UserInitials,ClientInfo FROM tsClients WHERE ClientID=@ClientID", oSession);
+
+        IPrincipal oBefore = Thread.CurrentPrincipal;
+        Thread.CurrentPrincipal = new GenericPrincipal(new BasicAuthenticationIdentity("api30", "geheim30") { sClientID = sSession }, null);
+        try
+        {
+            var oController = new EntitySetController { Request = new HttpRequestMessage(HttpMethod.Get, "http://127.0.0.1/api/Webshopartikel"), Configuration = new HttpConfiguration() };
+            HttpResponseMessage oResponse = oController.Get("Webshopartikel");
+            Assert.Equal(HttpStatusCode.OK, oResponse.StatusCode);
+            var oBody = JObject.FromObject(((ObjectContent)oResponse.Content).Value);
+            Assert.Contains(oBody["value"], o => (int)o["FK_ArtikelID"] == 3000001);
+            Assert.Contains(oBody["value"], o => (int)o["FK_ArtikelID"] == 3000002);
+        }
+        finally { Thread.CurrentPrincipal = oBefore; }
+    }
+
+    [Fact]
+    public void ApiConnectionDialogChecksTheLoginAndHashesThePassword()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tdAPIConnections", "APIConnectionID=3000002");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAPIConnections (APIConnectionID,LoginName,Password) VALUES (3000002,'api30b','Kx9#mPq2!vLr')");
+        var oUpdate = new BaseUpdateInfo { sEditName = "APIConnections", sRecordID = "3000002",
+            sXmlNewValues = "<DlgParams><txtLoginname></txtLoginname><txtPassword>Kx9#mPq2!vLr</txtPassword></DlgParams>" };
+        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, oUpdate));
+        Assert.Contains("Loginnamen", oClientInfo.oErrors.sErrText());
+
+        oClientInfo = goSession();
+        oUpdate.sXmlNewValues = "<DlgParams><txtLoginname>api30b</txtLoginname><txtPassword>Kx9#mPq2!vLr</txtPassword></DlgParams>";
+        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oUpdate), oClientInfo.oErrors.sErrText());
+        Assert.NotEqual("", DataMethods.gsGetDBValue(oClientInfo, "PasswordHash", "tdAPIConnections", "APIConnectionID=3000002"));
+        Assert.NotEqual("", DataMethods.gsGetDBValue(oClientInfo, "apiDatabaseKey", "tsDatabases", "DatabaseName=" + DataTools.gsStr2Sql(oClientInfo.oClientProperties.get_sCurrentDatabase(false))));
+    }
+}
