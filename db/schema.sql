@@ -2982,12 +2982,29 @@ INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (29, 
 INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (29, 'Artikel', 1, 29, 29), (291, 'Bestellen', 1, 291, 291);
 INSERT INTO tdCMSSiteTypeShoppingCartAdd (SiteTypeID, AddQuantity) VALUES (29, -1);
 INSERT INTO tdCMSSiteTypeShoppingCartCreateOrder (SiteTypeID, OrderTypeID) VALUES (291, 2);
+-- Site type 292 (class 18) is the cart page (site 292): its submit checks that the terms are
+-- accepted and the cart holds products, then goes on to the order page 291.
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypeShoppingCartSubmit (SiteTypeID integer PRIMARY KEY, CartStatusID integer NOT NULL DEFAULT 0,
+  TargetSubmitSiteID integer NOT NULL DEFAULT 0, TargetSubmitSiteGroupID integer NOT NULL DEFAULT 0, B2BTargetSubmitSiteID integer NOT NULL DEFAULT 0,
+  B2BTargetSubmitSiteGroupID integer NOT NULL DEFAULT 0, CheckAGB smallint NOT NULL DEFAULT 0, ErrTextAGB varchar(255), CheckWRR smallint NOT NULL DEFAULT 0,
+  ErrTextWRR varchar(255), CheckProducts smallint NOT NULL DEFAULT 0, ErrTextProducts varchar(255), PaymentStatusID integer NOT NULL DEFAULT 0);
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID, AssemblyName, ClassName) VALUES
+  (292, 'Warenkorb', 18, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInShoppingCart', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInShoppingCart.ShoppingCartSubmit');
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (292, 'Warenkorb', 292, '<DIV><INPUT TYPE="CHECKBOX" NAME="chkCheckAGB"></DIV>');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (292, 'Warenkorb', 1, 292, 292);
+INSERT INTO tdCMSSiteTypeShoppingCartSubmit (SiteTypeID, TargetSubmitSiteID, TargetSubmitSiteGroupID, CheckAGB, ErrTextAGB, CheckProducts, ErrTextProducts)
+  VALUES (292, 291, 1, -1, 'Bitte die AGB bestätigen', -1, 'Der Warenkorb ist leer');
 -- 032 keeps the cart of a visitor (tdCMSGeneralProperties SaveShoppingCart = 1: of a visitor with an
 -- address) in these rows; with 0 it clears them and keeps the cart in the client value.
 CREATE TABLE IF NOT EXISTS tdCMSShoppingCarts (ShoppingCartID integer PRIMARY KEY, CreationDate timestamp, AddressID integer NOT NULL DEFAULT 0,
   CompleteInfo text);
 CREATE TABLE IF NOT EXISTS tdCMSShoppingCartPos (PosID integer PRIMARY KEY, ShoppingCartID integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0,
   VariantID integer NOT NULL DEFAULT 0, Quantity numeric(18,4) NOT NULL DEFAULT 0, CompletePosInfo text);
+-- The cart's default customer (for a visitor without an account) comes from the country group of the
+-- delivery country, or from the group marked as the web shop's default.
+CREATE TABLE IF NOT EXISTS tdCountryGroups (CountryGroupName varchar(50) PRIMARY KEY, CountryGroupDesc varchar(255),
+  DefaultCustomer integer NOT NULL DEFAULT 0, WebshopDefault smallint NOT NULL DEFAULT 0);
+ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryGroup varchar(50);
 -- two products of the shop (issue 30's tries and tests: 3000001, 3000002)
 INSERT INTO tdProducts (ProductID, ProductNumber, Name1, ProductGroup, BaseUnit, SalesUnit, ProductType, Taxation) VALUES
   (3000001, 'P-3000001', 'Tasse', 'Waren', 'Stk', 'Stk', 1, 1), (3000002, 'P-3000002', 'Teller', 'Waren', 'Stk', 'Stk', 1, 1);

@@ -3,7 +3,8 @@ Imports dorrador.Sys.Data
 Imports dorrador.FrontendApp.CMS.ASPCMS
 
 ' 029/032 CMS shopping cart, as a visitor without an account uses it: two products into the cart
-' (site 29), then the order (site 291), for which a customer is copied from the web-shop template.
+' (site 29), the cart page's submit (site 292: terms accepted, products in the cart), then the order
+' (site 291), for which a customer is copied from the web-shop template.
 Public Class CMSCartOrderTests
 
     Private Shared Sub mPost(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ParamArray asFields() As String)
@@ -32,5 +33,23 @@ Public Class CMSCartOrderTests
         Assert.Equal(1401, DataMethods.glGetDBValue(oClientInfo, "PaymentConditions", "tdCustomers", "CustomerID=" & lCustomerID))
         Assert.Equal(2D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" & lOrderID & " AND ProductID=3000001"))
         Assert.Equal(7D, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdSalesOrderPos", "OrderID=" & lOrderID & " AND ProductID=3000002"))
+    End Sub
+
+    <Fact>
+    Public Sub CartSubmitNeedsTheTermsAndProductsAndGoesOnToTheOrderPage()
+        Dim oInfo = CMSTests.goCMSInfo()
+        ClientValues.gbClearClientValue(oInfo.oClientInfo, "Portal_ShoppingCart")
+        mPost(oInfo, 292, "FormSiteTypeClass18", "292", "cmdSubmitCart", "OK", "chkCheckAGB", "on")
+        Assert.Equal("Der Warenkorb ist leer", oInfo.oCMSInfos.sProp("ShoppingCartSubmit_ErrorText", ""))
+
+        mPost(oInfo, 29, "FormSiteTypeClass17", "29", "cmdShoppingCartAdd", "OK", "txtCartQuantityAdd3000001_0", "1")
+        mPost(oInfo, 292, "FormSiteTypeClass18", "292", "cmdSubmitCart", "OK")
+        Assert.Equal("Bitte die AGB bestätigen", oInfo.oCMSInfos.sProp("ShoppingCartSubmit_ErrorText", ""))
+        Assert.Equal(292, oInfo.lSiteID)
+
+        mPost(oInfo, 292, "FormSiteTypeClass18", "292", "cmdSubmitCart", "OK", "chkCheckAGB", "on")
+        Assert.Equal("", oInfo.oCMSInfos.sProp("ShoppingCartSubmit_ErrorText", ""))
+        Assert.Equal(291, oInfo.lSiteID)
+        ClientValues.gbClearClientValue(oInfo.oClientInfo, "Portal_ShoppingCart")
     End Sub
 End Class
