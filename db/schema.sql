@@ -3827,6 +3827,12 @@ CREATE TABLE IF NOT EXISTS tsWebshopLog (ClientID varchar(50) NOT NULL, LoginDat
 INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, Country) VALUES (1401, 'A-1401', 'Webshop-Vorlage', 'DE') ON CONFLICT DO NOTHING;
 INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID, PaymentConditions) VALUES (1401, 1401, 'K-1401', 'EUR', 0, 1, 'DE', 1401, 1401) ON CONFLICT DO NOTHING;
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Template_WebShopCustomer', '1401') ON CONFLICT DO NOTHING;
+-- The server process that writes a price list's prices into a product attribute of each shop
+-- product (attribute Webpreis30, decimal, issue 30's tries).
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CreateAttibutePrice', 'dorrador.FrontendApp.Webshop.ASPWebshop', 'dorrador.FrontendApp.Webshop.ASPWebshop.CreateAttibutePrice', 50) ON CONFLICT DO NOTHING;
+INSERT INTO tdAttributes (AttributeName, AttributeDesc, AttributeType) VALUES ('Webpreis30', 'Webpreis', 1) ON CONFLICT DO NOTHING;
+ALTER TABLE tdAttributeValues ADD COLUMN IF NOT EXISTS Attr_Webpreis30 numeric(19,4);
 -- The prices of the CMS shop's products 3000001 and 3000002 (029) for buyers copied from it.
 INSERT INTO tdPriceListProducts (PriceListID, ProductID, VariantID, Quantity, Price) VALUES (1401, 3000001, 0, 0, 4.5), (1401, 3000002, 0, 0, 7) ON CONFLICT DO NOTHING;
 -- The EU countries where a new buyer's taxation follows his VAT id.
