@@ -3757,6 +3757,12 @@ CREATE TABLE IF NOT EXISTS tdebayItems (ItemID varchar(50) NOT NULL, Transaction
   SendFeedback smallint NOT NULL DEFAULT 0);
 -- The memo properties (tokens, invoice text) the eBay settings read.
 CREATE TABLE IF NOT EXISTS tdGeneralPropertiesMemo (PropertyName varchar(100) PRIMARY KEY, PropertyMemo text);
+-- A debtor payment that settles an open item marks the eBay sales of its order paid (after
+-- OpenItemAccounting/AddPaymentDebt, when the general property ebayOpenItemSetPaid is set); the
+-- order's positions name their eBay item in ReferenceNumber.
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS ReferenceNumber varchar(50);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('OpenItemAccounting', 'AddPaymentDebt', 2, 1, 4, 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.EventOpenItemAddPaymentDebt') ON CONFLICT DO NOTHING;
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('ebayResetProductAvailable', 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.ProcessResetProductAvailable', 50)
 ON CONFLICT DO NOTHING;
