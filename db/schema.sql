@@ -1226,7 +1226,16 @@ INSERT INTO tdCMSSiteTypeFields (SiteTypeFieldID, SiteTypeID, InternalName) VALU
 INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30001, 'Produktwahl', 1, 1), (30002, 'Produkt', 1, 1);
 INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30001, 'Neuigkeiten', 3005), (30002, 'Menge', 3011), (30003, 'Zum Teller', 3012),
   (30004, 'Artikelname', 3019);
-INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30001, 30001, 1), (30001, 30002, 2), (30001, 30003, 3), (30002, 30004, 1);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30001, 30001, 1), (30001, 30002, 2), (30001, 30003, 3), (30002, 30004, 1),
+  (30001, 30005, 4), (30001, 30006, 5), (30001, 30007, 6), (30001, 30008, 7);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30005, 'Bemerkung', 3015), (30006, 'Versand', 3017), (30007, 'Anrede', 3006),
+  (30008, 'Weiter', 3003);
+INSERT INTO tdCMSSiteTypeFields (SiteTypeFieldID, SiteTypeID, InternalName) VALUES (30005, 1, 'txtBemerkung'), (30006, 1, 'optVersand'), (30007, 1, 'cboAnrede'),
+  (30008, 1, 'cmdWeiter');
+INSERT INTO tdCMSTextAreas (ContentID, SiteTypeFieldID, ValueFix, MemoCols, MemoRows) VALUES (30005, 30005, 'Ohne', '40', '3');
+INSERT INTO tdCMSOptions (ContentID, SiteTypeFieldID, ValueFix) VALUES (30006, 30006, 'Post');
+INSERT INTO tdCMSCombo (ContentID, SiteTypeFieldID, ListDesc, ListValue, ValueFix) VALUES (30007, 30007, 'Frau;Herr', 'F;H', 'H');
+INSERT INTO tdCMSButtons (ContentID, SiteTypeFieldID, ButtonDesc) VALUES (30008, 30008, 'Weiter');
 INSERT INTO tdCMSCheckboxs (ContentID, SiteTypeFieldID, ValueFix) VALUES (30001, 30001, 'on');
 INSERT INTO tdCMSInputs (ContentID, SiteTypeFieldID, ValueFix, MaxLength) VALUES (30002, 30002, '1', '5');
 INSERT INTO tdCMSLinks (ContentID, LinkText, TargetType, TargetSiteID, TargetSiteGroupID) VALUES (30003, 'Teller', 'CMSStatus2', 30002, 1);

@@ -140,9 +140,9 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
             Return oInfo.oSite.sReplaceCMSInfo(oInfo, sText)
         End Function
 
-        ''' <summary>Status values in a script are passed URL-encoded.</summary>
+        ''' <summary>A content's finished HTML with the encryption marks of its status values ($CMSStatusEncryptStart$id$CMSStatusEncryptEnd$, set by a combo after its field name) taken out; the values themselves are passed as they are.</summary>
         Public Function gsEncryptStatusValues(ByVal sScript As String) As String
-            Return HttpUtility.UrlEncode(sScript)
+            Return System.Text.RegularExpressions.Regex.Replace(sScript, " ?\$CMSStatusEncryptStart\$\d*\$CMSStatusEncryptEnd\$", "")
         End Function
 
         ''' <summary>HTML as plain text.</summary>

@@ -2,7 +2,7 @@ Imports Xunit
 Imports dorrador.FrontendApp.CMS.ASPCMS
 
 ' 030 content types by their class rows, and the value a link carries: site 30001 holds a checkbox,
-' an input and a link whose status 3000 names product 3000002; site 30002 shows the name of the
+' an input, a link whose status 3000 names product 3000002, a text area, an option, a combo and a button; site 30002 shows the name of the
 ' product its request names in that status (S3000 in the link's query) through its SQL content.
 Public Class CMSContentTypesTests
 
@@ -14,6 +14,10 @@ Public Class CMSContentTypesTests
         Assert.Matches("<INPUT\s+ID=""txtMenge""\s+NAME=""txtMenge""\s+Maxlength=""5""\s+Type=""TEXT""\s+Value=""1""\s+>", sHTML)
         Assert.DoesNotContain("wfPermission", sHTML)
         Assert.Contains("SiteID=30002&GroupID=1&S3000=3000002""", sHTML)
+        Assert.Matches("<TEXTAREA\s+ID=""txtBemerkung""\s+NAME=""txtBemerkung""\s+COLS=""40""\s+ROWS=""3""[^>]*>\s*Ohne</TEXTAREA>", sHTML)
+        Assert.Matches("<INPUT\s+ID=""optVersand""\s+NAME=""optVersand""\s+Type=""Radio""\s+Value = ""Post""", sHTML)
+        Assert.Matches("<SELECT ID=""cboAnrede"" NAME=""cboAnrede""[^>]*>\s*<OPTION[^>]*VALUE=""F"">Frau</OPTION>\s*<OPTION[^>]*VALUE=""H"" SELECTED >Herr</OPTION>", sHTML)
+        Assert.Matches("<INPUT\s+Type=""BUTTON""\s+ID=""cmdWeiter""\s+NAME=""cmdWeiter""\s+VALUE=""Weiter""", sHTML)
     End Sub
 
     <Fact>
