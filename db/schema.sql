@@ -1236,6 +1236,16 @@ INSERT INTO tdCMSTextAreas (ContentID, SiteTypeFieldID, ValueFix, MemoCols, Memo
 INSERT INTO tdCMSOptions (ContentID, SiteTypeFieldID, ValueFix) VALUES (30006, 30006, 'Post');
 INSERT INTO tdCMSCombo (ContentID, SiteTypeFieldID, ListDesc, ListValue, ValueFix) VALUES (30007, 30007, 'Frau;Herr', 'F;H', 'H');
 INSERT INTO tdCMSButtons (ContentID, SiteTypeFieldID, ButtonDesc) VALUES (30008, 30008, 'Weiter');
+-- Site 30003 lists the best sellers of catalog 3000 (by their sales-order positions), each linking
+-- with its product in status -8 to site 30004, which shows that product's name.
+CREATE TABLE IF NOT EXISTS tdCMSBestseller (ContentID integer PRIMARY KEY, ProductCatalogs varchar(255), MaxBestsellerCount integer NOT NULL DEFAULT 0,
+  MaxNameLength integer NOT NULL DEFAULT 0, TargetSiteID integer NOT NULL DEFAULT 0, TargetGroupID integer NOT NULL DEFAULT 0,
+  StandardFormatID integer NOT NULL DEFAULT 0, HeaderFormatID integer NOT NULL DEFAULT 0, HeaderDescription varchar(255), ShowProductCount smallint NOT NULL DEFAULT 0);
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30003, 'Bestseller', 1, 1), (30004, 'Artikel', 1, 1);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30009, 'Bestseller', 3002), (30010, 'Artikel', 3019);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30003, 30009, 1), (30004, 30010, 1);
+INSERT INTO tdCMSBestseller (ContentID, ProductCatalogs, MaxBestsellerCount, TargetSiteID, TargetGroupID, ShowProductCount) VALUES (30009, '3000', 5, 30004, 1, -1);
+INSERT INTO tdCMSSQL (ContentID, SQLTable, SQLTableFields, SQLTableFieldsClause, SQLTableFieldsClauseStatus) VALUES (30010, 'tdProducts', 'Name1', 'ProductID', -8);
 INSERT INTO tdCMSCheckboxs (ContentID, SiteTypeFieldID, ValueFix) VALUES (30001, 30001, 'on');
 INSERT INTO tdCMSInputs (ContentID, SiteTypeFieldID, ValueFix, MaxLength) VALUES (30002, 30002, '1', '5');
 INSERT INTO tdCMSLinks (ContentID, LinkText, TargetType, TargetSiteID, TargetSiteGroupID) VALUES (30003, 'Teller', 'CMSStatus2', 30002, 1);
@@ -3018,6 +3028,9 @@ ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryGroup varchar(50);
 INSERT INTO tdProducts (ProductID, ProductNumber, Name1, ProductGroup, BaseUnit, SalesUnit, ProductType, Taxation) VALUES
   (3000001, 'P-3000001', 'Tasse', 'Waren', 'Stk', 'Stk', 1, 1), (3000002, 'P-3000002', 'Teller', 'Waren', 'Stk', 'Stk', 1, 1);
 INSERT INTO tdWebShopProducts (ProductID) VALUES (3000001), (3000002);
+-- their catalog, whose best sellers site 30003 (030) lists
+INSERT INTO tdProductCatalogs (CatalogID, CatalogTree) VALUES (3000, '3000.');
+INSERT INTO tdProductCatalogProducts (CatalogID, ProductID) VALUES (3000, 3000001), (3000, 3000002);
 
 -- ---------------------------------------------------------------------------------------------
 -- 038 Manufacturing.ProductionOrders: a production order made from the bill of materials of

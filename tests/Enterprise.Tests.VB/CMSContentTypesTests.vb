@@ -1,9 +1,12 @@
 Imports Xunit
+Imports dorrador.Sys.Data
 Imports dorrador.FrontendApp.CMS.ASPCMS
 
 ' 030 content types by their class rows, and the value a link carries: site 30001 holds a checkbox,
-' an input, a link whose status 3000 names product 3000002, a text area, an option, a combo and a button; site 30002 shows the name of the
-' product its request names in that status (S3000 in the link's query) through its SQL content.
+' an input, a link whose status 3000 names product 3000002, a text area, an option, a combo and a
+' button; site 30002 shows the name of the product its request names in that status (S3000 in the
+' link's query) through its SQL content;
+' site 30003 lists the best sellers of catalog 3000, each linking to its detail on site 30004.
 Public Class CMSContentTypesTests
 
     <Fact>
@@ -28,5 +31,23 @@ Public Class CMSContentTypesTests
         ' The value stays the visitor's status for the next pages.
         oInfo.oRequest = Nothing
         Assert.EndsWith(">Tasse</FORM>", ASPCMSMain.gsGetPage(oInfo, 30002, 1))
+    End Sub
+
+    <Fact>
+    Public Sub BestSellerListLinksEachProductToItsDetailPage()
+        Dim oInfo = CMSTests.goCMSInfo()
+        Dim sPositions = "OrderPosID IN (3000011,3000012,3000013)"
+        DataMethods2.glDBDelete(oInfo.oClientInfo, "tdSalesOrderPos", sPositions)
+        DataMethods2.glDBExecute(oInfo.oClientInfo, "INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, ProductID, Quantity, PosType) VALUES " &
+                                 "(3000011, 3000010, 3000002, 1, 1), (3000012, 3000010, 3000002, 1, 1), (3000013, 3000010, 3000001, 1, 1)")
+        Try
+            ' Teller is sold more often than Tasse (the CMS order tests sell one of each).
+            Dim sHTML = ASPCMSMain.gsGetPage(oInfo, 30003, 1)
+            Assert.Matches("1\.&nbsp;<A HREF=""[^""]*SiteID=30004&GroupID=1&S_8=3000002""><FONT >Teller</A>.*2\.&nbsp;<A HREF=""[^""]*S_8=3000001""><FONT >Tasse</A>", sHTML)
+        Finally
+            DataMethods2.glDBDelete(oInfo.oClientInfo, "tdSalesOrderPos", sPositions)
+        End Try
+        oInfo.oRequest = New System.Web.HttpRequest("", "http://127.0.0.1/CMS/CMS.aspx", "SiteID=30004&GroupID=1&S_8=3000002")
+        Assert.EndsWith(">Teller</FORM>", ASPCMSMain.gsGetPage(oInfo, 30004, 1))
     End Sub
 End Class
