@@ -3009,7 +3009,15 @@ CREATE TABLE IF NOT EXISTS tdCMSSiteTypeShoppingCartSubmit (SiteTypeID integer P
   ErrTextWRR varchar(255), CheckProducts smallint NOT NULL DEFAULT 0, ErrTextProducts varchar(255), PaymentStatusID integer NOT NULL DEFAULT 0);
 INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID, AssemblyName, ClassName) VALUES
   (292, 'Warenkorb', 18, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInShoppingCart', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInShoppingCart.ShoppingCartSubmit');
-INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (292, 'Warenkorb', 292, '<DIV><INPUT TYPE="CHECKBOX" NAME="chkCheckAGB"></DIV>');
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (292, 'Warenkorb', 292, '<DIV>[Content:30011]<INPUT TYPE="CHECKBOX" NAME="chkCheckAGB"></DIV>');
+-- Content 30011 (030 ShoppingCartInfoPage) on it: how many products the cart holds and their sum.
+CREATE TABLE IF NOT EXISTS tdCMSShoppingCartInfo (ContentID integer PRIMARY KEY, ShoppingCartStatusID integer NOT NULL DEFAULT 0,
+  TargetSiteID integer NOT NULL DEFAULT 0, TargetGroupID integer NOT NULL DEFAULT 0, TextFormatID integer NOT NULL DEFAULT 0,
+  HeaderFormatID integer NOT NULL DEFAULT 0, ShowCartDesc varchar(255), ProductDesc varchar(255), NoProductsDesc varchar(255), AmountDesc varchar(255),
+  ShowProducts smallint NOT NULL DEFAULT 0, ShowAmount smallint NOT NULL DEFAULT 0);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30011, 'Warenkorb', 3020);
+INSERT INTO tdCMSShoppingCartInfo (ContentID, TargetSiteID, TargetGroupID, ShowCartDesc, ProductDesc, NoProductsDesc, AmountDesc, ShowProducts, ShowAmount)
+  VALUES (30011, 292, 1, 'Warenkorb', 'Artikel:', 'Keine Artikel', 'Summe:', -1, -1);
 INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (292, 'Warenkorb', 1, 292, 292);
 INSERT INTO tdCMSSiteTypeShoppingCartSubmit (SiteTypeID, TargetSubmitSiteID, TargetSubmitSiteGroupID, CheckAGB, ErrTextAGB, CheckProducts, ErrTextProducts)
   VALUES (292, 291, 1, -1, 'Bitte die AGB bestätigen', -1, 'Der Warenkorb ist leer');

@@ -3,17 +3,17 @@ Imports dorrador.Sys.Data
 Imports dorrador.FrontendApp.CMS.ASPCMS
 
 ' 029/032 CMS shopping cart, as a visitor without an account uses it: two products into the cart
-' (site 29), the cart page's submit (site 292: terms accepted, products in the cart), then the order
+' (site 29), the cart page (site 292: its sum; its submit needs the terms accepted and products in the cart), then the order
 ' (site 291), for which a customer is copied from the web-shop template.
 Public Class CMSCartOrderTests
 
-    Private Shared Sub mPost(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ParamArray asFields() As String)
+    Private Shared Function mPost(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ParamArray asFields() As String) As String
         oInfo.colFormParameter = New dorrador.Sys.Tools.Collection
         For i = 0 To asFields.Length - 1 Step 2
             oInfo.colFormParameter.Add(New ASPCMSParameter(asFields(i), {asFields(i + 1)}), asFields(i))
         Next
-        ASPCMSMain.gsGetPage(oInfo, lSiteID, 1)
-    End Sub
+        Return ASPCMSMain.gsGetPage(oInfo, lSiteID, 1)
+    End Function
 
     <Fact>
     Public Sub TwoProductsOfTheCartBecomeTwoPositionsOfTheOrderOfANewCustomer()
@@ -39,11 +39,12 @@ Public Class CMSCartOrderTests
     Public Sub CartSubmitNeedsTheTermsAndProductsAndGoesOnToTheOrderPage()
         Dim oInfo = CMSTests.goCMSInfo()
         ClientValues.gbClearClientValue(oInfo.oClientInfo, "Portal_ShoppingCart")
-        mPost(oInfo, 292, "FormSiteTypeClass18", "292", "cmdSubmitCart", "OK", "chkCheckAGB", "on")
+        Assert.Contains(">Keine Artikel<", mPost(oInfo, 292, "FormSiteTypeClass18", "292", "cmdSubmitCart", "OK", "chkCheckAGB", "on"))
         Assert.Equal("Der Warenkorb ist leer", oInfo.oCMSInfos.sProp("ShoppingCartSubmit_ErrorText", ""))
 
-        mPost(oInfo, 29, "FormSiteTypeClass17", "29", "cmdShoppingCartAdd", "OK", "txtCartQuantityAdd3000001_0", "1")
-        mPost(oInfo, 292, "FormSiteTypeClass18", "292", "cmdSubmitCart", "OK")
+        mPost(oInfo, 29, "FormSiteTypeClass17", "29", "cmdShoppingCartAdd", "OK", "txtCartQuantityAdd3000001_0", "3")
+        ' The cart's info content (030 ShoppingCartInfoPage) on the page: one product, 3 x 4.50.
+        Assert.Matches(">Artikel:&nbsp;1<.*>Summe:&nbsp;13[.,]50&nbsp;<", mPost(oInfo, 292, "FormSiteTypeClass18", "292", "cmdSubmitCart", "OK"))
         Assert.Equal("Bitte die AGB bestätigen", oInfo.oCMSInfos.sProp("ShoppingCartSubmit_ErrorText", ""))
         Assert.Equal(292, oInfo.lSiteID)
 
