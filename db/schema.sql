@@ -1236,6 +1236,13 @@ INSERT INTO tdCMSTextAreas (ContentID, SiteTypeFieldID, ValueFix, MemoCols, Memo
 INSERT INTO tdCMSOptions (ContentID, SiteTypeFieldID, ValueFix) VALUES (30006, 30006, 'Post');
 INSERT INTO tdCMSCombo (ContentID, SiteTypeFieldID, ListDesc, ListValue, ValueFix) VALUES (30007, 30007, 'Frau;Herr', 'F;H', 'H');
 INSERT INTO tdCMSButtons (ContentID, SiteTypeFieldID, ButtonDesc) VALUES (30008, 30008, 'Weiter');
+-- Content 30012 (DetailLayout) puts layout 30012 into the page.
+ALTER TABLE tdCMSLayouts ADD COLUMN IF NOT EXISTS AbsoluteGroup integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdCMSDetailLayouts (ContentID integer PRIMARY KEY, LayoutID integer NOT NULL DEFAULT 0);
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (30012, 'Hinweis', 1, '<P>Versandkostenfrei ab 50 EUR</P>');
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30012, 'Hinweis', 3007);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30001, 30012, 8);
+INSERT INTO tdCMSDetailLayouts (ContentID, LayoutID) VALUES (30012, 30012);
 -- Site 30003 lists the best sellers of catalog 3000 (by their sales-order positions), each linking
 -- with its product in status -8 to site 30004, which shows that product's name.
 CREATE TABLE IF NOT EXISTS tdCMSBestseller (ContentID integer PRIMARY KEY, ProductCatalogs varchar(255), MaxBestsellerCount integer NOT NULL DEFAULT 0,

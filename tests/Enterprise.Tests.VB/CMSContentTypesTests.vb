@@ -3,8 +3,8 @@ Imports dorrador.Sys.Data
 Imports dorrador.FrontendApp.CMS.ASPCMS
 
 ' 030 content types by their class rows, and the value a link carries: site 30001 holds a checkbox,
-' an input, a link whose status 3000 names product 3000002, a text area, an option, a combo and a
-' button; site 30002 shows the name of the product its request names in that status (S3000 in the
+' an input, a link whose status 3000 names product 3000002, a text area, an option, a combo, a
+' button and a layout; site 30002 shows the name of the product its request names in that status (S3000 in the
 ' link's query) through its SQL content;
 ' site 30003 lists the best sellers of catalog 3000, each linking to its detail on site 30004.
 Public Class CMSContentTypesTests
@@ -21,6 +21,8 @@ Public Class CMSContentTypesTests
         Assert.Matches("<INPUT\s+ID=""optVersand""\s+NAME=""optVersand""\s+Type=""Radio""\s+Value = ""Post""", sHTML)
         Assert.Matches("<SELECT ID=""cboAnrede"" NAME=""cboAnrede""[^>]*>\s*<OPTION[^>]*VALUE=""F"">Frau</OPTION>\s*<OPTION[^>]*VALUE=""H"" SELECTED >Herr</OPTION>", sHTML)
         Assert.Matches("<INPUT\s+Type=""BUTTON""\s+ID=""cmdWeiter""\s+NAME=""cmdWeiter""\s+VALUE=""Weiter""", sHTML)
+        ' The layout of the detail-layout content follows.
+        Assert.EndsWith("<P>Versandkostenfrei ab 50 EUR</P></FORM>", sHTML)
     End Sub
 
     <Fact>
