@@ -36,6 +36,19 @@ public class ProductImport30Tests
         var oClientInfo = goSession();
         DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductNumber LIKE 'IMP-30-%'");
         DataMethods2.glDBDelete(oClientInfo, "tdProductGroups", "ProductGroupDesc='Geschirr 30'");
+        try
+        {
+            mImportGroups(oClientInfo);
+        }
+        finally
+        {
+            // The products take the next free product IDs, which other tests take for unknown.
+            DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductNumber LIKE 'IMP-30-%'");
+        }
+    }
+
+    static void mImportGroups(ClientInfo oClientInfo)
+    {
         var oImport = moImport(oClientInfo, "Nummer;Name;Gruppe\r\nIMP-30-1;Becher;Geschirr 30\r\nIMP-30-2;Schale;Geschirr 30\r\n");
         string sGroup = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupName", "tdProductGroups", "ProductGroupDesc='Geschirr 30'");
         Assert.NotEqual("", sGroup);

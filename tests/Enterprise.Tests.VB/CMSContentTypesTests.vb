@@ -4,8 +4,8 @@ Imports dorrador.FrontendApp.CMS.ASPCMS
 
 ' 030 content types by their class rows, and the value a link carries: site 30001 holds a checkbox,
 ' an input, a link whose status 3000 names product 3000002, a text area, an option, a combo, a
-' button and a layout; site 30002 shows the name of the product its request names in that status (S3000 in the
-' link's query) through its SQL content;
+' button and a layout; site 30002 shows the name of the product its request names in that status
+' (S3000 in the link's query) through its SQL content;
 ' site 30003 lists the best sellers of catalog 3000, each linking to its detail on site 30004.
 Public Class CMSContentTypesTests
 
