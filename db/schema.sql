@@ -1243,6 +1243,11 @@ INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (3001
 INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30012, 'Hinweis', 3007);
 INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30001, 30012, 8);
 INSERT INTO tdCMSDetailLayouts (ContentID, LayoutID) VALUES (30012, 30012);
+-- Site 30005 shows the news feed of content 30013 (031 RSSFeed; the feed's address is set where it is read).
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30005, 'Neuigkeiten', 1, 1);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30013, 'Neuigkeiten', 3026);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30005, 30013, 1);
+INSERT INTO tdCMSRSSFeeds (ContentID, RSSRecords) VALUES (30013, 5);
 -- Site 30003 lists the best sellers of catalog 3000 (by their sales-order positions), each linking
 -- with its product in status -8 to site 30004, which shows that product's name.
 CREATE TABLE IF NOT EXISTS tdCMSBestseller (ContentID integer PRIMARY KEY, ProductCatalogs varchar(255), MaxBestsellerCount integer NOT NULL DEFAULT 0,

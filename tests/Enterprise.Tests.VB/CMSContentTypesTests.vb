@@ -6,7 +6,8 @@ Imports dorrador.FrontendApp.CMS.ASPCMS
 ' an input, a link whose status 3000 names product 3000002, a text area, an option, a combo, a
 ' button and a layout; site 30002 shows the name of the product its request names in that status
 ' (S3000 in the link's query) through its SQL content;
-' site 30003 lists the best sellers of catalog 3000, each linking to its detail on site 30004.
+' site 30003 lists the best sellers of catalog 3000, each linking to its detail on site 30004;
+' site 30005 shows a news feed (031).
 Public Class CMSContentTypesTests
 
     <Fact>
@@ -51,5 +52,17 @@ Public Class CMSContentTypesTests
         End Try
         oInfo.oRequest = New System.Web.HttpRequest("", "http://127.0.0.1/CMS/CMS.aspx", "SiteID=30004&GroupID=1&S_8=3000002")
         Assert.EndsWith(">Teller</FORM>", ASPCMSMain.gsGetPage(oInfo, 30004, 1))
+    End Sub
+
+    <Fact>
+    Public Sub NewsFeedContentListsTheItemsOfItsFeed()
+        Dim oInfo = CMSTests.goCMSInfo()
+        Dim sFile = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "cms30feed.xml")
+        System.IO.File.WriteAllText(sFile, "<rss version=""2.0""><channel><title>Shop</title>" &
+            "<item><title>Neue Tassen</title><description>Ab heute</description><link>http://127.0.0.1/tassen</link></item>" &
+            "<item><title>Teller &amp; Co</title><link>http://127.0.0.1/teller</link></item></channel></rss>")
+        DataMethods2.glDBExecutePQ(oInfo.oClientInfo, "UPDATE tdCMSRSSFeeds SET RSSURL=@URL WHERE ContentID=30013", New QueryParams("URL", New Uri(sFile).AbsoluteUri))
+        Dim sHTML = ASPCMSMain.gsGetPage(oInfo, 30005, 1).Replace(vbCr, "").Replace(vbLf, "")
+        Assert.Matches("<td\s*>Neue Tassen</td>.*<td\s*>Ab heute</td>.*href=""http://127.0.0.1/tassen"".*<td\s*>Teller &amp; Co</td>", sHTML)
     End Sub
 End Class
