@@ -1248,6 +1248,20 @@ INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (3
 INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30013, 'Neuigkeiten', 3026);
 INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30005, 30013, 1);
 INSERT INTO tdCMSRSSFeeds (ContentID, RSSRecords) VALUES (30013, 5);
+-- Site 30006 holds the tabs of content 30014 (030 TabPage): each register shows its layout; a tab's
+-- link carries its position in status -9.
+CREATE TABLE IF NOT EXISTS tdCMSTabs (ContentID integer PRIMARY KEY, HeaderDescription varchar(255), HeaderFormatID integer NOT NULL DEFAULT 0,
+  TabHeaderFormatID integer NOT NULL DEFAULT 0, TabHeaderSelectedFormatID integer NOT NULL DEFAULT 0, TabSelectedFormatID integer NOT NULL DEFAULT 0,
+  SaveState smallint NOT NULL DEFAULT 0, RegisterDistance integer NOT NULL DEFAULT 0, RegisterDistanceBefore smallint NOT NULL DEFAULT 0, SeparatorValue varchar(50));
+CREATE TABLE IF NOT EXISTS tdCMSTabRegisters (ContentID integer, PosID integer, TabDesc varchar(255), LayoutID integer NOT NULL DEFAULT 0,
+  Submit smallint NOT NULL DEFAULT 0, IsHidden smallint NOT NULL DEFAULT 0, PRIMARY KEY (ContentID, PosID));
+ALTER TABLE tdCMSImages ADD COLUMN IF NOT EXISTS ContentSubID integer NOT NULL DEFAULT 0;
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30006, 'Info', 1, 1);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30014, 'Info', 3021);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30006, 30014, 1);
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (30141, 'Versand', 1, '<P>Versand mit Post</P>'), (30142, 'Zahlung', 1, '<P>Zahlung auf Rechnung</P>');
+INSERT INTO tdCMSTabs (ContentID, HeaderDescription, SaveState) VALUES (30014, 'Info', -1);
+INSERT INTO tdCMSTabRegisters (ContentID, PosID, TabDesc, LayoutID) VALUES (30014, 1, 'Versand', 30141), (30014, 2, 'Zahlung', 30142);
 -- Site 30003 lists the best sellers of catalog 3000 (by their sales-order positions), each linking
 -- with its product in status -8 to site 30004, which shows that product's name.
 CREATE TABLE IF NOT EXISTS tdCMSBestseller (ContentID integer PRIMARY KEY, ProductCatalogs varchar(255), MaxBestsellerCount integer NOT NULL DEFAULT 0,

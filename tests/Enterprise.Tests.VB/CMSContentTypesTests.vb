@@ -7,7 +7,7 @@ Imports dorrador.FrontendApp.CMS.ASPCMS
 ' button and a layout; site 30002 shows the name of the product its request names in that status
 ' (S3000 in the link's query) through its SQL content;
 ' site 30003 lists the best sellers of catalog 3000, each linking to its detail on site 30004;
-' site 30005 shows a news feed (031).
+' site 30005 shows a news feed (031); site 30006 holds tabs.
 Public Class CMSContentTypesTests
 
     <Fact>
@@ -64,5 +64,21 @@ Public Class CMSContentTypesTests
         DataMethods2.glDBExecutePQ(oInfo.oClientInfo, "UPDATE tdCMSRSSFeeds SET RSSURL=@URL WHERE ContentID=30013", New QueryParams("URL", New Uri(sFile).AbsoluteUri))
         Dim sHTML = ASPCMSMain.gsGetPage(oInfo, 30005, 1).Replace(vbCr, "").Replace(vbLf, "")
         Assert.Matches("<td\s*>Neue Tassen</td>.*<td\s*>Ab heute</td>.*href=""http://127.0.0.1/tassen"".*<td\s*>Teller &amp; Co</td>", sHTML)
+    End Sub
+
+    <Fact>
+    Public Sub TabsShowTheLayoutOfTheRegisterTheirLinkChose()
+        Dim oInfo = CMSTests.goCMSInfo()
+        Dim sHTML = ASPCMSMain.gsGetPage(oInfo, 30006, 1)
+        ' Each tab links back to this page with its position in status -9; the first one is shown.
+        Assert.Contains("SiteID=30006&GroupID=1&S_9=2""><FONT >Zahlung</FONT>", sHTML)
+        Assert.Contains("<P>Versand mit Post</P>", sHTML)
+        oInfo.oRequest = New System.Web.HttpRequest("", "http://127.0.0.1/CMS/CMS.aspx", "SiteID=30006&GroupID=1&S_9=2")
+        sHTML = ASPCMSMain.gsGetPage(oInfo, 30006, 1)
+        Assert.Contains("<P>Zahlung auf Rechnung</P>", sHTML)
+        Assert.DoesNotContain("Versand mit Post", sHTML)
+        ' The chosen tab is kept for the visitor (SaveState).
+        oInfo.oRequest = Nothing
+        Assert.Contains("<P>Zahlung auf Rechnung</P>", ASPCMSMain.gsGetPage(oInfo, 30006, 1))
     End Sub
 End Class
