@@ -1262,6 +1262,18 @@ INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30006, 30014
 INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (30141, 'Versand', 1, '<P>Versand mit Post</P>'), (30142, 'Zahlung', 1, '<P>Zahlung auf Rechnung</P>');
 INSERT INTO tdCMSTabs (ContentID, HeaderDescription, SaveState) VALUES (30014, 'Info', -1);
 INSERT INTO tdCMSTabRegisters (ContentID, PosID, TabDesc, LayoutID) VALUES (30014, 1, 'Versand', 30141), (30014, 2, 'Zahlung', 30142);
+-- Site 30007 holds the catalog menu of content 30015 (030 ProductCatalogPage): the top catalogs, each
+-- linking with its catalog in status -7 to site 30003.
+CREATE TABLE IF NOT EXISTS tdCMSProductCatalogs (ContentID integer PRIMARY KEY, MainProductCatalogID integer NOT NULL DEFAULT 0,
+  MainTargetSiteID integer NOT NULL DEFAULT 0, MainTargetGroupID integer NOT NULL DEFAULT 0, EndTargetSiteID integer NOT NULL DEFAULT 0,
+  EndTargetGroupID integer NOT NULL DEFAULT 0, StandardFormatID integer NOT NULL DEFAULT 0, SelectedFormatID integer NOT NULL DEFAULT 0,
+  HeaderFormatID integer NOT NULL DEFAULT 0, HeaderDescription varchar(255), ShowProductCount smallint NOT NULL DEFAULT 0,
+  IdentSubCatalogs smallint NOT NULL DEFAULT 0);
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30007, 'Kataloge', 1, 1);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30015, 'Kataloge', 3018);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30007, 30015, 1);
+INSERT INTO tdCMSProductCatalogs (ContentID, MainTargetSiteID, MainTargetGroupID, EndTargetSiteID, EndTargetGroupID, HeaderDescription, ShowProductCount)
+  VALUES (30015, 30003, 1, 30003, 1, 'Kataloge', -1);
 -- Site 30003 lists the best sellers of catalog 3000 (by their sales-order positions), each linking
 -- with its product in status -8 to site 30004, which shows that product's name.
 CREATE TABLE IF NOT EXISTS tdCMSBestseller (ContentID integer PRIMARY KEY, ProductCatalogs varchar(255), MaxBestsellerCount integer NOT NULL DEFAULT 0,
@@ -3064,6 +3076,7 @@ INSERT INTO tdProducts (ProductID, ProductNumber, Name1, ProductGroup, BaseUnit,
 INSERT INTO tdWebShopProducts (ProductID) VALUES (3000001), (3000002);
 -- their catalog, whose best sellers site 30003 (030) lists
 INSERT INTO tdProductCatalogs (CatalogID, CatalogTree) VALUES (3000, '3000.');
+INSERT INTO tdProductCatalogDesc (CatalogID, Language, CatalogDesc) VALUES (3000, 'DE', 'Geschirr');
 INSERT INTO tdProductCatalogProducts (CatalogID, ProductID) VALUES (3000, 3000001), (3000, 3000002);
 
 -- ---------------------------------------------------------------------------------------------

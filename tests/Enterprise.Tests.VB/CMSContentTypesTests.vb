@@ -7,7 +7,7 @@ Imports dorrador.FrontendApp.CMS.ASPCMS
 ' button and a layout; site 30002 shows the name of the product its request names in that status
 ' (S3000 in the link's query) through its SQL content;
 ' site 30003 lists the best sellers of catalog 3000, each linking to its detail on site 30004;
-' site 30005 shows a news feed (031); site 30006 holds tabs.
+' site 30005 shows a news feed (031); site 30006 holds tabs; site 30007 the catalog menu.
 Public Class CMSContentTypesTests
 
     <Fact>
@@ -80,5 +80,11 @@ Public Class CMSContentTypesTests
         ' The chosen tab is kept for the visitor (SaveState).
         oInfo.oRequest = Nothing
         Assert.Contains("<P>Zahlung auf Rechnung</P>", ASPCMSMain.gsGetPage(oInfo, 30006, 1))
+    End Sub
+
+    <Fact>
+    Public Sub CatalogMenuLinksEachCatalogWithItsProductCount()
+        Dim sHTML = ASPCMSMain.gsGetPage(CMSTests.goCMSInfo(), 30007, 1)
+        Assert.Contains("SiteID=30003&GroupID=1&S_7=3000&S_8=""><FONT >Geschirr</A> (2)", sHTML)
     End Sub
 End Class
