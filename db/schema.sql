@@ -1119,7 +1119,7 @@ INSERT INTO tdCMSBreadCrumbs (ContentID, DelimiterString) VALUES (3, '&gt;');
 INSERT INTO tdCMSMemos (ContentID, ShowLanguage, Memo, FormatID) VALUES (1, 'DE', '<DIV>Willkommen</DIV>', 0), (1, 'EN', '', 0);
 INSERT INTO tdCMSImageGroups (ImageGroupID, ImageGroupName, Height, Width) VALUES (1, 'Logos', '40', '120');
 INSERT INTO tdCMSImages (ContentID, ShowLanguage, Image, Tooltip, ImageGroupID) VALUES (2, 'DE', 'logo.png', 'Logo', 1);
--- 030/031 content types: each class (tdCMSContentTypeClasses 3001-3027) with a content type of the
+-- 030/031 content types: each class (tdCMSContentTypeClasses 3001-3028) with a content type of the
 -- same number and the table of its settings per content (ContentID). The form fields (checkbox,
 -- option, input, text area, combo, button) name a field of the site type (tdCMSSiteTypeFields).
 INSERT INTO tdCMSContentTypeClasses (ContentTypeClassID, AssemblyName, ClassName) VALUES
@@ -1149,7 +1149,8 @@ INSERT INTO tdCMSContentTypeClasses (ContentTypeClassID, AssemblyName, ClassName
   (3024, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.ImageListPage'),
   (3025, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.Map24Link'),
   (3026, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.RSSFeed'),
-  (3027, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.PageNavigation');
+  (3027, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.PageNavigation'),
+  (3028, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.LayoutPage');
 INSERT INTO tdCMSContentTypes (ContentTypeID, ContentTypeName, ContentTypeClassID) VALUES
   (3001, 'Background', 3001),
   (3002, 'BestSeller', 3002),
@@ -1177,7 +1178,8 @@ INSERT INTO tdCMSContentTypes (ContentTypeID, ContentTypeName, ContentTypeClassI
   (3024, 'ImageList', 3024),
   (3025, 'Map24Link', 3025),
   (3026, 'RSSFeed', 3026),
-  (3027, 'PageNavigation', 3027);
+  (3027, 'PageNavigation', 3027),
+  (3028, 'Layout', 3028);
 CREATE TABLE IF NOT EXISTS tdCMSSiteTypeFields (SiteTypeFieldID integer PRIMARY KEY, SiteTypeID integer NOT NULL DEFAULT 0, InternalName varchar(100),
   FieldDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdCMSCheckboxs (ContentID integer PRIMARY KEY, SiteTypeFieldID integer NOT NULL DEFAULT 0, NameIndividual varchar(100), InternalNameExtensionStatus varchar(50),
@@ -1243,6 +1245,18 @@ INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (3001
 INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30012, 'Hinweis', 3007);
 INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30001, 30012, 8);
 INSERT INTO tdCMSDetailLayouts (ContentID, LayoutID) VALUES (30012, 30012);
+-- Site 30008: a layout content (30016), the page navigation of a list's site type (30017) and an
+-- event content (30018) that no handler answers.
+CREATE TABLE IF NOT EXISTS tdCMSContentLayout (ContentID integer PRIMARY KEY, LayoutID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSPageNavigations (ContentID integer PRIMARY KEY, LayoutID integer NOT NULL DEFAULT 0, MaxCount integer NOT NULL DEFAULT 0,
+  FieldType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSContentEvent (ContentID integer PRIMARY KEY, EventName varchar(100));
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30008, 'Hinweise', 1, 1);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30016, 'Hinweis', 3028), (30017, 'Seiten', 3027), (30018, 'Ereignis', 3008);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30008, 30016, 1), (30008, 30017, 2), (30008, 30018, 3);
+INSERT INTO tdCMSContentLayout (ContentID, LayoutID) VALUES (30016, 30012);
+INSERT INTO tdCMSPageNavigations (ContentID, LayoutID, MaxCount, FieldType) VALUES (30017, 30012, 5, 2);
+INSERT INTO tdCMSContentEvent (ContentID, EventName) VALUES (30018, 'Hinweis30');
 -- Site 30005 shows the news feed of content 30013 (031 RSSFeed; the feed's address is set where it is read).
 INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30005, 'Neuigkeiten', 1, 1);
 INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30013, 'Neuigkeiten', 3026);

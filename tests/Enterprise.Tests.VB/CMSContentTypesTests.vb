@@ -7,7 +7,8 @@ Imports dorrador.FrontendApp.CMS.ASPCMS
 ' button and a layout; site 30002 shows the name of the product its request names in that status
 ' (S3000 in the link's query) through its SQL content;
 ' site 30003 lists the best sellers of catalog 3000, each linking to its detail on site 30004;
-' site 30005 shows a news feed (031); site 30006 holds tabs; site 30007 the catalog menu.
+' site 30005 shows a news feed (031); site 30006 holds tabs; site 30007 the catalog menu;
+' site 30008 a layout, a page navigation and an event content.
 Public Class CMSContentTypesTests
 
     <Fact>
@@ -86,5 +87,12 @@ Public Class CMSContentTypesTests
     Public Sub CatalogMenuLinksEachCatalogWithItsProductCount()
         Dim sHTML = ASPCMSMain.gsGetPage(CMSTests.goCMSInfo(), 30007, 1)
         Assert.Contains("SiteID=30003&GroupID=1&S_7=3000&S_8=""><FONT >Geschirr</A> (2)", sHTML)
+    End Sub
+
+    <Fact>
+    Public Sub LayoutPageNavigationAndUnansweredEventContents()
+        ' The event content adds nothing while no handler answers its event.
+        Assert.EndsWith(">" & "<P>Versandkostenfrei ab 50 EUR</P><INPUT ID=""cboCurrentPage1"" NAME=""cboCurrentPage1"" Size=""3"" Type=""TEXT"" VALUE=""1""></INPUT></FORM>",
+                        ASPCMSMain.gsGetPage(CMSTests.goCMSInfo(), 30008, 1))
     End Sub
 End Class
