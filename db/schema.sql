@@ -366,7 +366,8 @@ CREATE TABLE IF NOT EXISTS tdWebShopProductDocuments (ProductID integer, Documen
 CREATE TABLE IF NOT EXISTS tdProductCatalogs (CatalogID integer PRIMARY KEY);
 -- 097 (issue 27): a catalog's direct name, also per language, which WPProductCatalogs keeps unique.
 ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS DirectCallName varchar(255);
-CREATE TABLE IF NOT EXISTS tdProductCatalogDesc (CatalogID integer, LanguageID varchar(10), DirectCallName varchar(255), PRIMARY KEY (CatalogID, LanguageID));
+CREATE TABLE IF NOT EXISTS tdProductCatalogDesc (CatalogID integer, LanguageID varchar(10), DirectCallName varchar(255), PRIMARY KEY (CatalogID, LanguageID),
+  Language varchar(10), CatalogDesc varchar(255));
 ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS DocumentIDLarge integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DocumentIDSmall integer NOT NULL DEFAULT 0;
 
 -- The handler that back-fills document sizes when a workplace starts, and the server process
@@ -420,7 +421,7 @@ CREATE TABLE tdProducts (
   ManufacturerID integer NOT NULL DEFAULT 0,
   ProductionUnit varchar(50)
 );
-CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255));
+CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255), ProductGroupDesc varchar(255));
 
 -- ---------------------------------------------------------------------------------------------
 -- Rows: the database, its administrator and one client session as a successful login leaves
@@ -897,6 +898,9 @@ ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAU
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS SalesUnit varchar(50);
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS SalesPriceUnit varchar(50);
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0;
+-- the price groups of product and product group that a price falls back on when the customer has no price of his own
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS PriceGroup varchar(50), ADD COLUMN IF NOT EXISTS PriceMarkup numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdProductGroups ADD COLUMN IF NOT EXISTS PriceGroup varchar(50);
 CREATE TABLE IF NOT EXISTS tdTaxKeys (TaxKey integer PRIMARY KEY);
 ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS TaxGroup integer NOT NULL DEFAULT 0;
 ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS TaxEUCountry varchar(10) NOT NULL DEFAULT '';
@@ -1384,6 +1388,190 @@ INSERT INTO tdCMSBreadCrumbs (ContentID, DelimiterString) VALUES (3, '&gt;');
 INSERT INTO tdCMSMemos (ContentID, ShowLanguage, Memo, FormatID) VALUES (1, 'DE', '<DIV>Willkommen</DIV>', 0), (1, 'EN', '', 0);
 INSERT INTO tdCMSImageGroups (ImageGroupID, ImageGroupName, Height, Width) VALUES (1, 'Logos', '40', '120');
 INSERT INTO tdCMSImages (ContentID, ShowLanguage, Image, Tooltip, ImageGroupID) VALUES (2, 'DE', 'logo.png', 'Logo', 1);
+-- 030/031 content types: each class (tdCMSContentTypeClasses 3001-3028) with a content type of the
+-- same number and the table of its settings per content (ContentID). The form fields (checkbox,
+-- option, input, text area, combo, button) name a field of the site type (tdCMSSiteTypeFields).
+INSERT INTO tdCMSContentTypeClasses (ContentTypeClassID, AssemblyName, ClassName) VALUES
+  (3001, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.BackgroundPage'),
+  (3002, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.BestSellerPage'),
+  (3003, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ButtonPage'),
+  (3004, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.CalenderPage'),
+  (3005, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.CheckboxPage'),
+  (3006, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ComboPage'),
+  (3007, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.DetailLayoutPage'),
+  (3008, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.EventPage'),
+  (3009, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ExtendedListPage'),
+  (3010, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.FlashPage'),
+  (3011, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.InputPage'),
+  (3012, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.LinkPage'),
+  (3013, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ListPage'),
+  (3014, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ListSortPage'),
+  (3015, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.MemoPage'),
+  (3016, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.MenuPage'),
+  (3017, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.OptionPage'),
+  (3018, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ProductCatalogPage'),
+  (3019, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.SQLPage'),
+  (3020, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.ShoppingCartInfoPage'),
+  (3021, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.TabPage'),
+  (3022, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.TreeviewPage'),
+  (3023, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.GroupMenuPage'),
+  (3024, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.ImageListPage'),
+  (3025, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.Map24Link'),
+  (3026, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.RSSFeed'),
+  (3027, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.PageNavigation'),
+  (3028, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContent.LayoutPage');
+INSERT INTO tdCMSContentTypes (ContentTypeID, ContentTypeName, ContentTypeClassID) VALUES
+  (3001, 'Background', 3001),
+  (3002, 'BestSeller', 3002),
+  (3003, 'Button', 3003),
+  (3004, 'Calender', 3004),
+  (3005, 'Checkbox', 3005),
+  (3006, 'Combo', 3006),
+  (3007, 'DetailLayout', 3007),
+  (3008, 'Event', 3008),
+  (3009, 'ExtendedList', 3009),
+  (3010, 'Flash', 3010),
+  (3011, 'Input', 3011),
+  (3012, 'Link', 3012),
+  (3013, 'List', 3013),
+  (3014, 'ListSort', 3014),
+  (3015, 'Memo', 3015),
+  (3016, 'Menu', 3016),
+  (3017, 'Option', 3017),
+  (3018, 'ProductCatalog', 3018),
+  (3019, 'SQL', 3019),
+  (3020, 'ShoppingCartInfo', 3020),
+  (3021, 'Tab', 3021),
+  (3022, 'Treeview', 3022),
+  (3023, 'GroupMenu', 3023),
+  (3024, 'ImageList', 3024),
+  (3025, 'Map24Link', 3025),
+  (3026, 'RSSFeed', 3026),
+  (3027, 'PageNavigation', 3027),
+  (3028, 'Layout', 3028);
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypeFields (SiteTypeFieldID integer PRIMARY KEY, SiteTypeID integer NOT NULL DEFAULT 0, InternalName varchar(100),
+  FieldDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSCheckboxs (ContentID integer PRIMARY KEY, SiteTypeFieldID integer NOT NULL DEFAULT 0, NameIndividual varchar(100), InternalNameExtensionStatus varchar(50),
+  Script text, ScriptInclude varchar(255), ValueField varchar(255), ValueFix varchar(255), TabIndex varchar(10), FormatID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSOptions (ContentID integer PRIMARY KEY, SiteTypeFieldID integer NOT NULL DEFAULT 0, NameIndividual varchar(100), InternalNameExtensionStatus varchar(50),
+  Script text, ScriptInclude varchar(255), ValueField varchar(255), ValueFix varchar(255), TabIndex varchar(10), FormatID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSInputs (ContentID integer PRIMARY KEY, SiteTypeFieldID integer NOT NULL DEFAULT 0, NameIndividual varchar(100), InternalNameExtensionStatus varchar(50),
+  Script text, ScriptInclude varchar(255), ValueField varchar(255), ValueFix varchar(255), TabIndex varchar(10), FormatID integer NOT NULL DEFAULT 0,
+  Password smallint NOT NULL DEFAULT 0, MaxLength varchar(10), InputSize varchar(10), Hidden smallint NOT NULL DEFAULT 0, FileUpload smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSTextAreas (ContentID integer PRIMARY KEY, SiteTypeFieldID integer NOT NULL DEFAULT 0, NameIndividual varchar(100), InternalNameExtensionStatus varchar(50),
+  Script text, ScriptInclude varchar(255), ValueField varchar(255), ValueFix varchar(255), TabIndex varchar(10), FormatID integer NOT NULL DEFAULT 0,
+  MemoCols varchar(10), MemoRows varchar(10));
+CREATE TABLE IF NOT EXISTS tdCMSCombo (ContentID integer PRIMARY KEY, SiteTypeFieldID integer NOT NULL DEFAULT 0, NameIndividual varchar(100), InternalNameExtensionStatus varchar(50),
+  Script text, ScriptInclude varchar(255), ValueField varchar(255), ValueFix varchar(255), TabIndex varchar(10), FormatID integer NOT NULL DEFAULT 0,
+  Combo varchar(255), ListDesc varchar(255), ListValue varchar(255), Param varchar(255), NullAllowed smallint NOT NULL DEFAULT 0, NullEntry varchar(255),
+  ParamStatusID integer NOT NULL DEFAULT 0, EncryptStatusID integer NOT NULL DEFAULT 0, UserCombo varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSButtons (ContentID integer PRIMARY KEY, SiteTypeFieldID integer NOT NULL DEFAULT 0, NameIndividual varchar(100), InternalNameExtensionStatus varchar(50),
+  Script text, ScriptInclude varchar(255), ValueField varchar(255), ValueFix varchar(255), TabIndex varchar(10), FormatID integer NOT NULL DEFAULT 0,
+  ButtonDesc varchar(255), ActionType integer NOT NULL DEFAULT 0, onClickEvent integer NOT NULL DEFAULT 0, TargetSite integer NOT NULL DEFAULT 0,
+  TargetSiteGroup integer NOT NULL DEFAULT 0, TargetField varchar(255), ReturnStatus integer NOT NULL DEFAULT 0, PopupLeft varchar(10), PopupTop varchar(10),
+  PopupWidth varchar(10), PopupHeight varchar(10), ChangeSSL smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSCalender (ContentID integer PRIMARY KEY, FieldFormatID integer NOT NULL DEFAULT 0, FieldLastMonthFormatID integer NOT NULL DEFAULT 0,
+  WithDetails integer NOT NULL DEFAULT 0, ShowType integer NOT NULL DEFAULT 0, DetailDaySiteID integer NOT NULL DEFAULT 0, DetailDaySiteGroupID integer NOT NULL DEFAULT 0,
+  DetailPlanSiteID integer NOT NULL DEFAULT 0, DetailPlanSiteGroupID integer NOT NULL DEFAULT 0, DayStatusID integer NOT NULL DEFAULT 0, DefaultDayStatus timestamp,
+  WeekFormatID integer NOT NULL DEFAULT 0, ResourceIDs varchar(255), CalenderType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSLinks (ContentID integer PRIMARY KEY, NewWindow smallint NOT NULL DEFAULT 0, LinkText varchar(255), Param varchar(255),
+  TargetLanguage varchar(10), ShowMode varchar(20), TargetType varchar(50), StatusValue varchar(255), SelectedStatusValue varchar(255),
+  FormatID integer NOT NULL DEFAULT 0, SelectedFormatID integer NOT NULL DEFAULT 0, ChangeSSL smallint NOT NULL DEFAULT 0, ScriptInclude varchar(255), Script text,
+  TargetSiteGroupID integer NOT NULL DEFAULT 0, TargetSiteID integer NOT NULL DEFAULT 0, SiteTypeFieldID integer NOT NULL DEFAULT 0,
+  SiteTypeLayoutID integer NOT NULL DEFAULT 0, StatusValueStatusID integer NOT NULL DEFAULT 0, UseContentContextTranslation smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSLinkStatus (ContentID integer, StatusID integer, StatusValue varchar(255), RelatedStatusID integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (ContentID, StatusID));
+ALTER TABLE tdCMSImages ADD COLUMN IF NOT EXISTS Align varchar(20), ADD COLUMN IF NOT EXISTS VSpace varchar(10), ADD COLUMN IF NOT EXISTS HSpace varchar(10);
+CREATE TABLE IF NOT EXISTS tdCMSSQL (ContentID integer PRIMARY KEY, SQLTable varchar(100), SQLTableFields varchar(255), SQLTableFieldsClause varchar(255),
+  SQLTableFieldsClauseStatus integer NOT NULL DEFAULT 0, FreeClause varchar(1000), FieldAggregation varchar(20), ActionType integer NOT NULL DEFAULT 0,
+  ActionStatusID integer NOT NULL DEFAULT 0, DefaultValue varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSTreeview (ContentID integer PRIMARY KEY, TreeSource varchar(50), TreeType varchar(50), TargetStatus integer NOT NULL DEFAULT 0,
+  ClauseStatus integer NOT NULL DEFAULT 0, ShowLines integer NOT NULL DEFAULT 0, ImageOpen integer NOT NULL DEFAULT 0, ImageClose integer NOT NULL DEFAULT 0,
+  TargetSiteGroupID integer NOT NULL DEFAULT 0, TargetSiteID integer NOT NULL DEFAULT 0, IDStatus integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSRSSFeeds (ContentID integer PRIMARY KEY, RSSURL varchar(1000), RSSRecords integer NOT NULL DEFAULT 0,
+  FormatID integer NOT NULL DEFAULT 0, FormatIDTitle integer NOT NULL DEFAULT 0, FormatIDDesc integer NOT NULL DEFAULT 0, FormatIDLink integer NOT NULL DEFAULT 0,
+  LayoutID integer NOT NULL DEFAULT 0, AlternativeText varchar(255));
+-- Two pages of issue 30's tries and tests: site 30001 with a checkbox, an input and a link that
+-- carries product 3000002 in status 3000 to site 30002, whose SQL content shows that product's name.
+INSERT INTO tdCMSSiteTypeFields (SiteTypeFieldID, SiteTypeID, InternalName) VALUES (30001, 1, 'chkNews'), (30002, 1, 'txtMenge');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30001, 'Produktwahl', 1, 1), (30002, 'Produkt', 1, 1);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30001, 'Neuigkeiten', 3005), (30002, 'Menge', 3011), (30003, 'Zum Teller', 3012),
+  (30004, 'Artikelname', 3019);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30001, 30001, 1), (30001, 30002, 2), (30001, 30003, 3), (30002, 30004, 1),
+  (30001, 30005, 4), (30001, 30006, 5), (30001, 30007, 6), (30001, 30008, 7);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30005, 'Bemerkung', 3015), (30006, 'Versand', 3017), (30007, 'Anrede', 3006),
+  (30008, 'Weiter', 3003);
+INSERT INTO tdCMSSiteTypeFields (SiteTypeFieldID, SiteTypeID, InternalName) VALUES (30005, 1, 'txtBemerkung'), (30006, 1, 'optVersand'), (30007, 1, 'cboAnrede'),
+  (30008, 1, 'cmdWeiter');
+INSERT INTO tdCMSTextAreas (ContentID, SiteTypeFieldID, ValueFix, MemoCols, MemoRows) VALUES (30005, 30005, 'Ohne', '40', '3');
+INSERT INTO tdCMSOptions (ContentID, SiteTypeFieldID, ValueFix) VALUES (30006, 30006, 'Post');
+INSERT INTO tdCMSCombo (ContentID, SiteTypeFieldID, ListDesc, ListValue, ValueFix) VALUES (30007, 30007, 'Frau;Herr', 'F;H', 'H');
+INSERT INTO tdCMSButtons (ContentID, SiteTypeFieldID, ButtonDesc) VALUES (30008, 30008, 'Weiter');
+-- Content 30012 (DetailLayout) puts layout 30012 into the page.
+ALTER TABLE tdCMSLayouts ADD COLUMN IF NOT EXISTS AbsoluteGroup integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdCMSDetailLayouts (ContentID integer PRIMARY KEY, LayoutID integer NOT NULL DEFAULT 0);
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (30012, 'Hinweis', 1, '<P>Versandkostenfrei ab 50 EUR</P>');
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30012, 'Hinweis', 3007);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30001, 30012, 8);
+INSERT INTO tdCMSDetailLayouts (ContentID, LayoutID) VALUES (30012, 30012);
+-- Site 30008: a layout content (30016), the page navigation of a list's site type (30017) and an
+-- event content (30018) that no handler answers.
+CREATE TABLE IF NOT EXISTS tdCMSContentLayout (ContentID integer PRIMARY KEY, LayoutID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSPageNavigations (ContentID integer PRIMARY KEY, LayoutID integer NOT NULL DEFAULT 0, MaxCount integer NOT NULL DEFAULT 0,
+  FieldType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSContentEvent (ContentID integer PRIMARY KEY, EventName varchar(100));
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30008, 'Hinweise', 1, 1);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30016, 'Hinweis', 3028), (30017, 'Seiten', 3027), (30018, 'Ereignis', 3008);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30008, 30016, 1), (30008, 30017, 2), (30008, 30018, 3);
+INSERT INTO tdCMSContentLayout (ContentID, LayoutID) VALUES (30016, 30012);
+INSERT INTO tdCMSPageNavigations (ContentID, LayoutID, MaxCount, FieldType) VALUES (30017, 30012, 5, 2);
+INSERT INTO tdCMSContentEvent (ContentID, EventName) VALUES (30018, 'Hinweis30');
+-- Site 30005 shows the news feed of content 30013 (031 RSSFeed; the feed's address is set where it is read).
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30005, 'Neuigkeiten', 1, 1);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30013, 'Neuigkeiten', 3026);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30005, 30013, 1);
+INSERT INTO tdCMSRSSFeeds (ContentID, RSSRecords) VALUES (30013, 5);
+-- Site 30006 holds the tabs of content 30014 (030 TabPage): each register shows its layout; a tab's
+-- link carries its position in status -9.
+CREATE TABLE IF NOT EXISTS tdCMSTabs (ContentID integer PRIMARY KEY, HeaderDescription varchar(255), HeaderFormatID integer NOT NULL DEFAULT 0,
+  TabHeaderFormatID integer NOT NULL DEFAULT 0, TabHeaderSelectedFormatID integer NOT NULL DEFAULT 0, TabSelectedFormatID integer NOT NULL DEFAULT 0,
+  SaveState smallint NOT NULL DEFAULT 0, RegisterDistance integer NOT NULL DEFAULT 0, RegisterDistanceBefore smallint NOT NULL DEFAULT 0, SeparatorValue varchar(50));
+CREATE TABLE IF NOT EXISTS tdCMSTabRegisters (ContentID integer, PosID integer, TabDesc varchar(255), LayoutID integer NOT NULL DEFAULT 0,
+  Submit smallint NOT NULL DEFAULT 0, IsHidden smallint NOT NULL DEFAULT 0, PRIMARY KEY (ContentID, PosID));
+ALTER TABLE tdCMSImages ADD COLUMN IF NOT EXISTS ContentSubID integer NOT NULL DEFAULT 0;
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30006, 'Info', 1, 1);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30014, 'Info', 3021);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30006, 30014, 1);
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (30141, 'Versand', 1, '<P>Versand mit Post</P>'), (30142, 'Zahlung', 1, '<P>Zahlung auf Rechnung</P>');
+INSERT INTO tdCMSTabs (ContentID, HeaderDescription, SaveState) VALUES (30014, 'Info', -1);
+INSERT INTO tdCMSTabRegisters (ContentID, PosID, TabDesc, LayoutID) VALUES (30014, 1, 'Versand', 30141), (30014, 2, 'Zahlung', 30142);
+-- Site 30007 holds the catalog menu of content 30015 (030 ProductCatalogPage): the top catalogs, each
+-- linking with its catalog in status -7 to site 30003.
+CREATE TABLE IF NOT EXISTS tdCMSProductCatalogs (ContentID integer PRIMARY KEY, MainProductCatalogID integer NOT NULL DEFAULT 0,
+  MainTargetSiteID integer NOT NULL DEFAULT 0, MainTargetGroupID integer NOT NULL DEFAULT 0, EndTargetSiteID integer NOT NULL DEFAULT 0,
+  EndTargetGroupID integer NOT NULL DEFAULT 0, StandardFormatID integer NOT NULL DEFAULT 0, SelectedFormatID integer NOT NULL DEFAULT 0,
+  HeaderFormatID integer NOT NULL DEFAULT 0, HeaderDescription varchar(255), ShowProductCount smallint NOT NULL DEFAULT 0,
+  IdentSubCatalogs smallint NOT NULL DEFAULT 0);
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30007, 'Kataloge', 1, 1);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30015, 'Kataloge', 3018);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30007, 30015, 1);
+INSERT INTO tdCMSProductCatalogs (ContentID, MainTargetSiteID, MainTargetGroupID, EndTargetSiteID, EndTargetGroupID, HeaderDescription, ShowProductCount)
+  VALUES (30015, 30003, 1, 30003, 1, 'Kataloge', -1);
+-- Site 30003 lists the best sellers of catalog 3000 (by their sales-order positions), each linking
+-- with its product in status -8 to site 30004, which shows that product's name.
+CREATE TABLE IF NOT EXISTS tdCMSBestseller (ContentID integer PRIMARY KEY, ProductCatalogs varchar(255), MaxBestsellerCount integer NOT NULL DEFAULT 0,
+  MaxNameLength integer NOT NULL DEFAULT 0, TargetSiteID integer NOT NULL DEFAULT 0, TargetGroupID integer NOT NULL DEFAULT 0,
+  StandardFormatID integer NOT NULL DEFAULT 0, HeaderFormatID integer NOT NULL DEFAULT 0, HeaderDescription varchar(255), ShowProductCount smallint NOT NULL DEFAULT 0);
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30003, 'Bestseller', 1, 1), (30004, 'Artikel', 1, 1);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30009, 'Bestseller', 3002), (30010, 'Artikel', 3019);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position) VALUES (30003, 30009, 1), (30004, 30010, 1);
+INSERT INTO tdCMSBestseller (ContentID, ProductCatalogs, MaxBestsellerCount, TargetSiteID, TargetGroupID, ShowProductCount) VALUES (30009, '3000', 5, 30004, 1, -1);
+INSERT INTO tdCMSSQL (ContentID, SQLTable, SQLTableFields, SQLTableFieldsClause, SQLTableFieldsClauseStatus) VALUES (30010, 'tdProducts', 'Name1', 'ProductID', -8);
+INSERT INTO tdCMSCheckboxs (ContentID, SiteTypeFieldID, ValueFix) VALUES (30001, 30001, 'on');
+INSERT INTO tdCMSInputs (ContentID, SiteTypeFieldID, ValueFix, MaxLength) VALUES (30002, 30002, '1', '5');
+INSERT INTO tdCMSLinks (ContentID, LinkText, TargetType, TargetSiteID, TargetSiteGroupID) VALUES (30003, 'Teller', 'CMSStatus2', 30002, 1);
+INSERT INTO tdCMSLinkStatus (ContentID, StatusID, StatusValue) VALUES (30003, 3000, '3000002');
+INSERT INTO tdCMSSQL (ContentID, SQLTable, SQLTableFields, SQLTableFieldsClause, SQLTableFieldsClauseStatus) VALUES (30004, 'tdProducts', 'Name1', 'ProductID', 3000);
 -- 024 CRM event sign-up: site type 2 (class 32) names the add-in; site 3 is its page (layout 2).
 CREATE TABLE IF NOT EXISTS tdCRMEvents (CRMEventID integer PRIMARY KEY, CRMEventName varchar(255), CRMEventCity varchar(100), CRMEventDate timestamp,
   CRMEventManager varchar(50), CRMEventDateTo timestamp);
@@ -1434,7 +1622,6 @@ CREATE TABLE IF NOT EXISTS tdCMSSiteTypeDynamicForms (SiteTypeID integer PRIMARY
   EventName varchar(100), TargetSubmitSiteID2 integer NOT NULL DEFAULT 0, TargetSubmitSiteGroupID2 integer NOT NULL DEFAULT 0,
   ReadRecordField varchar(100), GlobalFields text, ClearAfterSubmit smallint NOT NULL DEFAULT 0, StatusFields text);
 CREATE TABLE IF NOT EXISTS tdCMSContentTypeSiteTypes (ContentTypeID integer, SiteTypeID integer, PRIMARY KEY (ContentTypeID, SiteTypeID));
-CREATE TABLE IF NOT EXISTS tdCMSCheckboxs (ContentID integer PRIMARY KEY, NameIndividual varchar(100));
 CREATE TABLE IF NOT EXISTS tdCMSContactRequests (RequestID integer PRIMARY KEY, Name varchar(100), EMail varchar(255), Message text);
 INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID, AssemblyName, ClassName) VALUES
   (5, 'Kontaktformular', 19, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddinDynamicForm', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddinDynamicForm.DynamicForm');
@@ -1630,6 +1817,13 @@ CREATE TABLE IF NOT EXISTS tdSmartReportSQLDataSource (SourceName varchar(100) P
   UseForApi smallint NOT NULL DEFAULT 0, SQLFields text, SQLTables text, SQLClause text, SQLOrderBy text, SQLGroupBy text);
 CREATE TABLE IF NOT EXISTS tdSmartReportSQLDataSourceParams (SourceName varchar(100), ParamName varchar(100), CtlType varchar(50), AddClause text,
   PRIMARY KEY (SourceName, ParamName));
+-- The web-shop products entity set (Webshopartikel) and the API connection dialog, whose save
+-- checks login and password, gives the database its API key and hashes the passwords (APIUpdate).
+ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 0;
+ALTER TABLE tsDatabases ADD COLUMN IF NOT EXISTS apiDatabaseKey varchar(50);
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('APIConnections', 'API-Verbindungen', 'APIConnections', -1);
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('APIConnections', 0, 1, 'dorrador.BusinessTasks.Base.RestApi', 'dorrador.BusinessTasks.Base.RestApi.APIUpdate');
 -- 091: keyword reports imported from mails by the rule action ImportAttachment (GoogleKeywordReport).
 CREATE TABLE IF NOT EXISTS tdGoogleImportKeywordReport (ImportID integer PRIMARY KEY, BatchID integer, AdwordDate timestamp, Campain varchar(50),
   AdGroup varchar(50), Keyword varchar(50), Clicks numeric(19,4), Utm_Source varchar(255), Utm_Medium varchar(255), Utm_Term varchar(255),
@@ -1774,7 +1968,8 @@ ALTER TABLE tdWarehouses ADD COLUMN IF NOT EXISTS AllowNegative integer NOT NULL
   ADD COLUMN IF NOT EXISTS WarehouseType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehousePrio integer NOT NULL DEFAULT 0;
 ALTER TABLE tdProductStockInfo ADD COLUMN IF NOT EXISTS MainWarehouse integer, ADD COLUMN IF NOT EXISTS Stock numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdProductTypes (ProductTypeID integer PRIMARY KEY, ProductTypeDesc varchar(100), IsStock smallint NOT NULL DEFAULT -1);
-CREATE TABLE IF NOT EXISTS tdDivisions (DivisionID integer PRIMARY KEY, MenuText varchar(100), MenuColor varchar(50), DefaultWarehouse integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDivisions (DivisionID integer PRIMARY KEY, MenuText varchar(100), MenuColor varchar(50), DefaultWarehouse integer NOT NULL DEFAULT 0,
+  PricelistID integer NOT NULL DEFAULT 0, DiscountlistID integer NOT NULL DEFAULT 0);
 INSERT INTO tdDivisions (DivisionID) VALUES (1) ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdWarehouseTypes (WarehouseTypeID integer PRIMARY KEY, WarehouseTypeDesc varchar(100),
   HasStocks smallint NOT NULL DEFAULT -1, Blocked smallint NOT NULL DEFAULT 0, WithSubWarehouses integer NOT NULL DEFAULT 0);
@@ -2365,6 +2560,67 @@ INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) 
 INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
   (30, 1, 3, 0, 1, 'AccountMenu', 811), (71, 1, 7, 0, 1, 'Reorder', 841), (72, 1, 7, 0, 2, 'TaxSum', 842) ON CONFLICT DO NOTHING;
 INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (72, 'CartType', '1') ON CONFLICT DO NOTHING;
+-- What they read: the portal's jQuery include (none chosen: the elements add none), the product
+-- images of a shop document, the portal pages of a catalog, a shop's shipment conditions, a coupon's print layouts.
+ALTER TABLE tdWPPortals ADD COLUMN IF NOT EXISTS JQueryInclude integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdWPPortalJQueryIncludes (IncludeID integer PRIMARY KEY, IncludeDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdWebShopProductImages (MainDocumentID integer, ImageDocumentID integer, ImageSizeName varchar(50),
+  PRIMARY KEY (MainDocumentID, ImageDocumentID));
+CREATE TABLE IF NOT EXISTS tdProductCatalogWPPages (PortalID integer, CatalogID integer, PageID integer NOT NULL DEFAULT 0, PRIMARY KEY (PortalID, CatalogID));
+CREATE TABLE IF NOT EXISTS tdWPShopShipmentConditions (ShopID integer, ShipmentCondName varchar(50), PRIMARY KEY (ShopID, ShipmentCondName));
+CREATE TABLE IF NOT EXISTS tdCouponPrintLayouts (CouponID integer, LayoutID integer, IsDefault smallint NOT NULL DEFAULT 0, PRIMARY KEY (CouponID, LayoutID),
+  PreviewDocumentID integer NOT NULL DEFAULT 0, DocumentID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWPPictureLists (ElementID integer, OrderIndex integer NOT NULL DEFAULT 0, PicturePath varchar(255));
+CREATE TABLE IF NOT EXISTS tdWPImageSizes (SizeName varchar(50) PRIMARY KEY, InActive smallint NOT NULL DEFAULT 0);
+ALTER TABLE tdShipmentConditions ADD COLUMN IF NOT EXISTS ShipmentCondDesc varchar(255), ADD COLUMN IF NOT EXISTS Webshop smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdWebShopProductDocuments ADD COLUMN IF NOT EXISTS Detail smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PosID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdDocuments ADD COLUMN IF NOT EXISTS DocumentDate timestamp;
+-- 081 jQuery and 084 shop elements that no page used yet: their types (8102-8114, 8402-8425) and
+-- a portal page for each (pages 3001 on, elements 30001 on), issue 30's tries.
+INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
+  (8102, 'Accordion', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.Accordion'),
+  (8103, 'AccordionEntry', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.AccordionEntry'),
+  (8104, 'ContentSlider', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ContentSlider'),
+  (8105, 'Fancybox', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.Fancybox'),
+  (8106, 'ListReloader', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ListReloader'),
+  (8107, 'OnlineHelpMenu', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.OnlineHelpMenu'),
+  (8108, 'OnlineHelpTopic', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.OnlineHelpTopic'),
+  (8109, 'ProductCatalogFancybox', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ProductCatalogFancybox'),
+  (8110, 'ProductCatalogMenue', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ProductCatalogMenue'),
+  (8111, 'ProductEasyZoom', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ProductEasyZoom'),
+  (8112, 'ProductFancybox', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ProductFancybox'),
+  (8113, 'ToggleView', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.ToggleView'),
+  (8114, 'WPTextFancybox', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.WPTextFancybox'),
+  (8402, 'DeliveryAddressCombo', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.DeliveryAddressCombo'),
+  (8403, 'DeliveryAddressDelete', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.DeliveryAddressDelete'),
+  (8404, 'DeliveryAddressForm', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.DeliveryAddressForm'),
+  (8405, 'FilterTreeCatalogs', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeCatalogs'),
+  (8406, 'FilterTreeContainer', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeContainer'),
+  (8407, 'FilterTreeGroup', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeGroup'),
+  (8408, 'FilterTreeReset', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeReset'),
+  (8409, 'FilterTreeValueCheck', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeValueCheck'),
+  (8410, 'FilterTreeValueScale', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeValueScale'),
+  (8411, 'FilterTreeValueSelect', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeValueSelect'),
+  (8412, 'FilterTreeValueSymbol', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeValueSymbol'),
+  (8413, 'FilterTreeValueText', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.FilterTreeValueText'),
+  (8414, 'ImageShoppingCartPos', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.ImageShoppingCartPos'),
+  (8415, 'ProductSearchPreview', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.ProductSearchPreview'),
+  (8416, 'RatingAVGNumber', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.RatingAVGNumber'),
+  (8417, 'RatingAVGStars', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.RatingAVGStars'),
+  (8418, 'RatingListDataFieldStars', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.RatingListDataFieldStars'),
+  (8419, 'RatingValueCombo', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.RatingValueCombo'),
+  (8420, 'RatingValueInput', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.RatingValueInput'),
+  (8421, 'RatingValueStars', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.RatingValueStars'),
+  (8422, 'SaleCoupons', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.SaleCoupons'),
+  (8423, 'SelectCouponLayout', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.SelectCouponLayout'),
+  (8424, 'ShipmentCosts', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.ShipmentCosts'),
+  (8425, 'ShipmentFree', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.ShipmentFree') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPages (PageID, PortalID, ParentPage, PageIndex, PageDesc, ShowInMenu, CheckRights)
+  SELECT 3000 + ROW_NUMBER() OVER (ORDER BY ElementTypeID), 1, 0, 30, TypeName, 0, 0 FROM tdWPElementTypes WHERE ElementTypeID BETWEEN 8102 AND 8425 ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID)
+  SELECT 30000 + ROW_NUMBER() OVER (ORDER BY ElementTypeID), 1, 3000 + ROW_NUMBER() OVER (ORDER BY ElementTypeID), 0, 1, TypeName, ElementTypeID
+  FROM tdWPElementTypes WHERE ElementTypeID BETWEEN 8102 AND 8425 ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPictureLists (ElementID, OrderIndex, PicturePath) VALUES (30004, 1, 'bilder/tasse.jpg'), (30004, 2, 'bilder/teller.jpg');
 INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (72, 'ValueTextNet', '', '$1 Stk.: $4 MwSt. ($3 %) auf $2')
   ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, SalesUnit, Taxation, Name1) VALUES (9611, 'GS-9611', 'Stk', 'Stk', 1, 'Gutschein')
@@ -3431,6 +3687,45 @@ INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (29, 
 INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (29, 'Artikel', 1, 29, 29), (291, 'Bestellen', 1, 291, 291);
 INSERT INTO tdCMSSiteTypeShoppingCartAdd (SiteTypeID, AddQuantity) VALUES (29, -1);
 INSERT INTO tdCMSSiteTypeShoppingCartCreateOrder (SiteTypeID, OrderTypeID) VALUES (291, 2);
+-- Site type 292 (class 18) is the cart page (site 292): its submit checks that the terms are
+-- accepted and the cart holds products, then goes on to the order page 291.
+CREATE TABLE IF NOT EXISTS tdCMSSiteTypeShoppingCartSubmit (SiteTypeID integer PRIMARY KEY, CartStatusID integer NOT NULL DEFAULT 0,
+  TargetSubmitSiteID integer NOT NULL DEFAULT 0, TargetSubmitSiteGroupID integer NOT NULL DEFAULT 0, B2BTargetSubmitSiteID integer NOT NULL DEFAULT 0,
+  B2BTargetSubmitSiteGroupID integer NOT NULL DEFAULT 0, CheckAGB smallint NOT NULL DEFAULT 0, ErrTextAGB varchar(255), CheckWRR smallint NOT NULL DEFAULT 0,
+  ErrTextWRR varchar(255), CheckProducts smallint NOT NULL DEFAULT 0, ErrTextProducts varchar(255), PaymentStatusID integer NOT NULL DEFAULT 0);
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID, AssemblyName, ClassName) VALUES
+  (292, 'Warenkorb', 18, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInShoppingCart', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInShoppingCart.ShoppingCartSubmit');
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (292, 'Warenkorb', 292, '<DIV>[Content:30011]<INPUT TYPE="CHECKBOX" NAME="chkCheckAGB"></DIV>');
+-- Content 30011 (030 ShoppingCartInfoPage) on it: how many products the cart holds and their sum.
+CREATE TABLE IF NOT EXISTS tdCMSShoppingCartInfo (ContentID integer PRIMARY KEY, ShoppingCartStatusID integer NOT NULL DEFAULT 0,
+  TargetSiteID integer NOT NULL DEFAULT 0, TargetGroupID integer NOT NULL DEFAULT 0, TextFormatID integer NOT NULL DEFAULT 0,
+  HeaderFormatID integer NOT NULL DEFAULT 0, ShowCartDesc varchar(255), ProductDesc varchar(255), NoProductsDesc varchar(255), AmountDesc varchar(255),
+  ShowProducts smallint NOT NULL DEFAULT 0, ShowAmount smallint NOT NULL DEFAULT 0);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30011, 'Warenkorb', 3020);
+INSERT INTO tdCMSShoppingCartInfo (ContentID, TargetSiteID, TargetGroupID, ShowCartDesc, ProductDesc, NoProductsDesc, AmountDesc, ShowProducts, ShowAmount)
+  VALUES (30011, 292, 1, 'Warenkorb', 'Artikel:', 'Keine Artikel', 'Summe:', -1, -1);
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (292, 'Warenkorb', 1, 292, 292);
+INSERT INTO tdCMSSiteTypeShoppingCartSubmit (SiteTypeID, TargetSubmitSiteID, TargetSubmitSiteGroupID, CheckAGB, ErrTextAGB, CheckProducts, ErrTextProducts)
+  VALUES (292, 291, 1, -1, 'Bitte die AGB bestätigen', -1, 'Der Warenkorb ist leer');
+-- 032 keeps the cart of a visitor (tdCMSGeneralProperties SaveShoppingCart = 1: of a visitor with an
+-- address) in these rows; with 0 it clears them and keeps the cart in the client value.
+CREATE TABLE IF NOT EXISTS tdCMSShoppingCarts (ShoppingCartID integer PRIMARY KEY, CreationDate timestamp, AddressID integer NOT NULL DEFAULT 0,
+  CompleteInfo text);
+CREATE TABLE IF NOT EXISTS tdCMSShoppingCartPos (PosID integer PRIMARY KEY, ShoppingCartID integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0,
+  VariantID integer NOT NULL DEFAULT 0, Quantity numeric(18,4) NOT NULL DEFAULT 0, CompletePosInfo text);
+-- The cart's default customer (for a visitor without an account) comes from the country group of the
+-- delivery country, or from the group marked as the web shop's default.
+CREATE TABLE IF NOT EXISTS tdCountryGroups (CountryGroupName varchar(50) PRIMARY KEY, CountryGroupDesc varchar(255),
+  DefaultCustomer integer NOT NULL DEFAULT 0, WebshopDefault smallint NOT NULL DEFAULT 0);
+ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryGroup varchar(50);
+-- two products of the shop (issue 30's tries and tests: 3000001, 3000002)
+INSERT INTO tdProducts (ProductID, ProductNumber, Name1, ProductGroup, BaseUnit, SalesUnit, ProductType, Taxation) VALUES
+  (3000001, 'P-3000001', 'Tasse', 'Waren', 'Stk', 'Stk', 1, 1), (3000002, 'P-3000002', 'Teller', 'Waren', 'Stk', 'Stk', 1, 1);
+INSERT INTO tdWebShopProducts (ProductID) VALUES (3000001), (3000002);
+-- their catalog, whose best sellers site 30003 (030) lists
+INSERT INTO tdProductCatalogs (CatalogID, CatalogTree) VALUES (3000, '3000.');
+INSERT INTO tdProductCatalogDesc (CatalogID, Language, CatalogDesc) VALUES (3000, 'DE', 'Geschirr');
+INSERT INTO tdProductCatalogProducts (CatalogID, ProductID) VALUES (3000, 3000001), (3000, 3000002);
 
 -- ---------------------------------------------------------------------------------------------
 -- 038 Manufacturing.ProductionOrders: a production order made from the bill of materials of
@@ -4189,7 +4484,13 @@ CREATE TABLE IF NOT EXISTS tdebayAuctions (EbayAuctionID integer PRIMARY KEY, It
 CREATE TABLE IF NOT EXISTS tdebayItems (ItemID varchar(50) NOT NULL, TransactionID varchar(50) NOT NULL,
   Paid smallint NOT NULL DEFAULT 0, Shipped smallint NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0,
   SendFeedback smallint NOT NULL DEFAULT 0);
--- The memo properties (tokens, invoice text) the eBay settings read.
+-- The memo properties (tokens, invoice text) the eBay settings read stand in tdGeneralPropertiesMemo (158).
+-- A debtor payment that settles an open item marks the eBay sales of its order paid (after
+-- OpenItemAccounting/AddPaymentDebt, when the general property ebayOpenItemSetPaid is set); the
+-- order's positions name their eBay item in ReferenceNumber.
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS ReferenceNumber varchar(50);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('OpenItemAccounting', 'AddPaymentDebt', 2, 1, 4, 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.EventOpenItemAddPaymentDebt') ON CONFLICT DO NOTHING;
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('ebayResetProductAvailable', 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.ProcessResetProductAvailable', 50)
 ON CONFLICT DO NOTHING;
@@ -4219,8 +4520,6 @@ INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUE
 -- A refused payment deletes the order again, which the delete journal keeps.
 CREATE TABLE IF NOT EXISTS tdOrderDeleteJournal (DeleteID integer PRIMARY KEY, NumberRange varchar(50), OrderNumber varchar(50), UserName varchar(50),
   DeleteDate timestamp, OrderTypeDesc varchar(100), CustomerNumber varchar(50), Matchcode varchar(100), OrderSumGross numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdCouponPrintLayouts (LayoutID integer PRIMARY KEY, CouponID integer, IsDefault smallint NOT NULL DEFAULT 0,
-  PreviewDocumentID integer NOT NULL DEFAULT 0, DocumentID integer NOT NULL DEFAULT 0);
 ALTER TABLE tdWPShoppingCartPos ADD COLUMN IF NOT EXISTS SaleCouponID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SaleCouponLayoutID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS SaleCouponValue numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SaleCouponText varchar(1000);
 INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
@@ -4276,8 +4575,16 @@ INSERT INTO tdWebShopPaymentConditions (WebShopID, ConditionID) VALUES (14, 1401
 CREATE TABLE IF NOT EXISTS tsWebshopLog (ClientID varchar(50) NOT NULL, LoginDate timestamp NOT NULL, WebshopID integer NOT NULL DEFAULT 0,
   CustomerID integer NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0);
 INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, Country) VALUES (1401, 'A-1401', 'Webshop-Vorlage', 'DE') ON CONFLICT DO NOTHING;
-INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID) VALUES (1401, 1401, 'K-1401', 'EUR', 0, 1, 'DE', 1401) ON CONFLICT DO NOTHING;
+INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID, PaymentConditions) VALUES (1401, 1401, 'K-1401', 'EUR', 0, 1, 'DE', 1401, 1401) ON CONFLICT DO NOTHING;
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Template_WebShopCustomer', '1401') ON CONFLICT DO NOTHING;
+-- The server process that writes a price list's prices into a product attribute of each shop
+-- product (attribute Webpreis30, decimal, issue 30's tries).
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CreateAttibutePrice', 'dorrador.FrontendApp.Webshop.ASPWebshop', 'dorrador.FrontendApp.Webshop.ASPWebshop.CreateAttibutePrice', 50) ON CONFLICT DO NOTHING;
+INSERT INTO tdAttributes (AttributeName, AttributeDesc, AttributeType) VALUES ('Webpreis30', 'Webpreis', 1) ON CONFLICT DO NOTHING;
+ALTER TABLE tdAttributeValues ADD COLUMN IF NOT EXISTS Attr_Webpreis30 numeric(19,4);
+-- The prices of the CMS shop's products 3000001 and 3000002 (029) for buyers copied from it.
+INSERT INTO tdPriceListProducts (PriceListID, ProductID, VariantID, Quantity, Price) VALUES (1401, 3000001, 0, 0, 4.5), (1401, 3000002, 0, 0, 7) ON CONFLICT DO NOTHING;
 -- The EU countries where a new buyer's taxation follows his VAT id.
 -- Web orders of shop 14 become sales orders of type 2 ('Auftrag', shop property 38).
 INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 38, '2') ON CONFLICT DO NOTHING;
