@@ -3409,6 +3409,16 @@ CREATE TABLE IF NOT EXISTS tdPrintFormsMemberContent (MemberID integer, Row inte
 CREATE TABLE IF NOT EXISTS tdCMSDataViews (SiteTypeID integer, DataView integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCMSBusinessSearchDefinitions (DefinitionID integer PRIMARY KEY, UserDataViewID integer NOT NULL DEFAULT 0);
 ALTER TABLE tdCMSLayouts ADD COLUMN IF NOT EXISTS CacheLayout text;
+-- The full template import (Import): the design action groups it replaces, the transfer templates it
+-- resets, the search-engine pages of each database (tdCMSDirectPage) and the request for the
+-- content conversion after it (UpdateCMSContentConvert).
+CREATE TABLE IF NOT EXISTS tdPrintFormsActionGroups (GroupID integer, GroupDesc varchar(255), DesignType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSTransferTemplates (TemplateName varchar(100) PRIMARY KEY, VersionID integer NOT NULL DEFAULT 0,
+  ImportDate timestamp, TargetSiteGroupID integer);
+CREATE TABLE IF NOT EXISTS tdCMSDirectPage (PageName varchar(255), CategoryPath varchar(255), SiteID integer NOT NULL DEFAULT 0,
+  SiteGroupID integer NOT NULL DEFAULT 0, DatabaseName varchar(100), DirectCategoryName varchar(255), PRIMARY KEY (PageName, DatabaseName));
+CREATE TABLE IF NOT EXISTS tdCMSDirectPageInfoValues (PageName varchar(255), DatabaseName varchar(100), InfoName varchar(100), InfoValue varchar(4000));
+INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('UpdateCMSContentConvert', '0') ON CONFLICT DO NOTHING;
 INSERT INTO tsCMSTransfer (CMSTable, KeyField, SiteGroupFields) VALUES ('tdCMSSiteGroups', 'SiteGroupID', ''), ('tdCMSSites', 'SiteID', 'MainSiteGroupID');
 INSERT INTO tdCMSSiteGroups (SiteGroupID, SiteGroupDesc, SiteGroupTree) VALUES (331, 'Export', '1.331.'), (332, 'Ziel', '1.332.');
 INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (331, 'Exportseite', 331, 1);

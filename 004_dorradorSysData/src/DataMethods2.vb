@@ -297,6 +297,10 @@ Public Class DataMethods2
     ''' <pre><h5>Beispiel:</h5>
     ''' glDBDelete oClientInfo, "PEMA", "PENR=1 And AUFTNR='A-1' "</pre>
     ''' </remarks>
+    ''' <summary>Deletes every row of the table on the data database.</summary>
+    Public Shared Function glDBDelete(ByVal oClientInfo As ClientInfo, ByVal sTable As String) As Integer
+        Return glDBDelete(oClientInfo, sTable, "")
+    End Function
     Public Shared Function glDBDelete(ByVal oClientInfo As ClientInfo, ByVal sTable As String, ByVal sClause As String) As Integer
         Return glDBDelete(oClientInfo, sTable, sClause, PublicEnums.wfEnumDataSources.wfDataSourceData)
     End Function
@@ -432,6 +436,10 @@ Public Class DataMethods2
     ''' <pre><h5>Beispiel:</h5>
     ''' glDBUpdate oClientInfo, "PEMA", "FEDATEN='Neu' ", "ClientNr=123"</pre>
     ''' </remarks>
+    ''' <summary>Updates every row of the table on the data database.</summary>
+    Public Shared Function glDBUpdate(ByVal oClientInfo As ClientInfo, ByVal sTable As String, ByVal sUpdateCmd As String) As Integer
+        Return glDBUpdate(oClientInfo, sTable, sUpdateCmd, "")
+    End Function
     Public Shared Function glDBUpdate(ByVal oClientInfo As ClientInfo, ByVal sTable As String, ByVal sUpdateCmd As String, ByVal sClause As String) As Integer
         Return glDBUpdate(oClientInfo, sTable, sUpdateCmd, sClause, PublicEnums.wfEnumDataSources.wfDataSourceData)
     End Function

@@ -14,6 +14,9 @@ Imports dorrador.Sys.Main.GeneralProperties
 Imports dorrador.Sys.Main.SysEvents
 Imports dorrador.Sys.Data.ClientValues
 Imports dorrador.Sys.FileObjects
+Imports dorrador.Sys.FileObjects.FileSystem
+Imports dorrador.Sys.Data.RecordID
+Imports dorrador.Sys.DataViews.DataViewTools
 Imports dorrador.BusinessTasks.PrintServices.Section
 Imports dorrador.FrontendApp.CMS.ASPCMS
 Imports dorrador.BusinessTasks.CMS.CMSTools
