@@ -366,8 +366,8 @@ CREATE TABLE IF NOT EXISTS tdWebShopProductDocuments (ProductID integer, Documen
 CREATE TABLE IF NOT EXISTS tdProductCatalogs (CatalogID integer PRIMARY KEY);
 -- 097 (issue 27): a catalog's direct name, also per language, which WPProductCatalogs keeps unique.
 ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS DirectCallName varchar(255);
-CREATE TABLE IF NOT EXISTS tdProductCatalogDesc (CatalogID integer, LanguageID varchar(10), DirectCallName varchar(255), PRIMARY KEY (CatalogID, LanguageID),
-  Language varchar(10), CatalogDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdProductCatalogDesc (CatalogID integer, Language varchar(10), CatalogDesc varchar(255), DirectCallName varchar(255),
+  PRIMARY KEY (CatalogID, Language));
 ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS DocumentIDLarge integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DocumentIDSmall integer NOT NULL DEFAULT 0;
 
 -- The handler that back-fills document sizes when a workplace starts, and the server process
