@@ -2100,6 +2100,8 @@ CREATE TABLE IF NOT EXISTS tdBasicProductionOrders (OrderID integer PRIMARY KEY,
   VariantID integer NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, ResultBaseQuantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50),
   Quantity numeric(19,4) NOT NULL DEFAULT 0, MemoText text, DeliveryDate timestamp, DivisionNr integer NOT NULL DEFAULT 0, IsCompleted smallint NOT NULL DEFAULT 0);
 INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc) VALUES (1, 'Bestellung'), (3, 'Lieferung') ON CONFLICT DO NOTHING;
+-- 128 PurchaseHistory SerialNumbers: the type initials its card shows for a purchase order
+ALTER TABLE tdPurchaseOrderTypes ADD COLUMN IF NOT EXISTS TypeInitials varchar(10);
 INSERT INTO tdSuppliers (SupplierID, SupplierNumber, Matchcode, CurrencyUnit, Taxation, MinOrderValue) VALUES
   (9661, '70001', 'Stahlhandel', 'EUR', 96, 0), (9662, '70002', 'Kleinlieferant', 'EUR', 96, 500) ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, Taxation) VALUES (9651, 'P-9651', 'Welle', 'Stk', 96), (9652, 'P-9652', 'Baugruppe', 'Stk', 96),

@@ -1,7 +1,7 @@
 // Rewrites the T-SQL of the program's statements into PostgreSQL: a small tokenizer builds a tree
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
-// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, @@IDENTITY, N'...', DELETE t, INSERT t, db..name,
+// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, @@IDENTITY, N'...', DELETE t, INSERT t, db..name,
 // UPDATE t ... FROM t a, name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
 // becomes "name" to match.
@@ -259,6 +259,8 @@ namespace SqlServer
                 case "SPACE": return "REPEAT(' ', " + R(kids) + ")";
                 case "CHARINDEX": return "STRPOS(" + A(1) + ", " + A(0) + ")";
                 case "COUNT": return "CAST(COUNT(" + R(kids) + ") AS integer)";       // T-SQL's COUNT is an int
+                case "ISNUMERIC":                                                      // 1 for a number's text (sign, decimals, exponent), else 0
+                    return "(CASE WHEN CAST(" + R(kids) + " AS text) ~ '^[[:space:]]*[-+]?([0-9]+[.]?[0-9]*|[.][0-9]+)([eE][-+]?[0-9]+)?[[:space:]]*$' THEN 1 ELSE 0 END)";
                 case "CAST":
                     int asAt = kids.FindLastIndex(k => Is(k, "AS"));
                     return asAt < 0 ? "CAST(" + R(kids) + ")" : "CAST(" + R(kids.GetRange(0, asAt)) + " AS " + Type(kids.Skip(asAt + 1).ToList()) + ")";
