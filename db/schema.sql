@@ -64,7 +64,8 @@ CREATE TABLE tsUsers (
   UserPwd           varchar(255),
   LastPwdChangeDate timestamp,
   MasterUser        varchar(50),
-  NoAutoLogoff      smallint NOT NULL DEFAULT 0
+  NoAutoLogoff      smallint NOT NULL DEFAULT 0,
+  UserLanguage      varchar(10)
 );
 
 CREATE TABLE tsUserPwdHistory (
@@ -2879,6 +2880,13 @@ CREATE TABLE IF NOT EXISTS tdCommissionGroups (CommissionGroupName varchar(50) P
 INSERT INTO tdCommissionGroups (CommissionGroupName, CommissionGroupDesc, CommissionBase, CommissionDueType, CommissionRate) VALUES
   ('AUSSEN', 'Außendienst', 1, 0, 5), ('INNEN', 'Innendienst', 0, 0, 2.5), ('SHOP', 'Webshop', 3, 0, 1)
 ON CONFLICT DO NOTHING;
+-- DiscountLists, DiscountListsList: the lists' type, validity, external discount and action list;
+-- they count and look up through the data source External2, whose connection the session keeps
+-- as client value ExternalDatabase2 (here the database itself, through the stand-in).
+ALTER TABLE tdDiscountLists ADD COLUMN IF NOT EXISTS DiscountListType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ValidFrom timestamp,
+  ADD COLUMN IF NOT EXISTS ValidTo timestamp, ADD COLUMN IF NOT EXISTS ExternalDiscount smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ActionDiscountList integer;
+INSERT INTO tsClientValues (ClientID, ValueName, ClientValue) SELECT ClientID, 'ExternalDatabase2',
+  'Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise' FROM tsClients ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 033 CMS transfer: the tables a site-group export takes (tsCMSTransfer: key field and the fields
