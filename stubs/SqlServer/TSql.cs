@@ -2,7 +2,7 @@
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
 // strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, @@IDENTITY, N'...', DELETE t, INSERT t, db..name,
-// UPDATE t ... FROM t a, name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a).
+// UPDATE t ... FROM joins holding t, name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
 // becomes "name" to match.
 using System;
@@ -65,29 +65,56 @@ namespace SqlServer
                 }
                 nodes = Subst(nodes.GetRange(i, nodes.Count - i), vars);
             }
-            // UPDATE t SET ... FROM t a JOIN ...: T-SQL updates the rows of a, where PostgreSQL
-            // would join t with a second copy a; the two are tied row by row through ctid.
-            int f = nodes.FindIndex(n => Is(n, "FROM"));
-            if (nodes.Count > 1 && Is(nodes[0], "UPDATE") && f > 0 && f + 2 < nodes.Count && Is(nodes[f + 1], nodes[1].S))
+            // UPDATE t SET ... FROM t INNER JOIN x ON c [WHERE w]: the rows of t itself, so
+            // FROM x WHERE (c) [AND (w)].
+            int f = nodes.FindIndex(n => Is(n, "FROM")), w = nodes.FindIndex(n => Is(n, "WHERE"));
+            bool bUpdate = nodes.Count > 2 && Is(nodes[0], "UPDATE") && Is(nodes[2], "SET") && f > 0;
+            if (bUpdate && f + 5 < nodes.Count && Is(nodes[f + 1], nodes[1].S) && Is(nodes[f + 2], "INNER") && Is(nodes[f + 3], "JOIN") && Is(nodes[f + 5], "ON")
+                && !nodes.Skip(f + 6).Take((w < 0 ? nodes.Count : w) - f - 6).Any(n => Is(n, "JOIN")))
             {
-                N a = Is(nodes[f + 2], "AS") && f + 3 < nodes.Count ? nodes[f + 3] : nodes[f + 2];
-                if (a.K == 'w' && !new[] { "WHERE", "INNER", "LEFT", "RIGHT", "JOIN", "CROSS", "FULL" }.Any(k => Is(a, k)))
+                var on = new N { K = 'g', Kids = nodes.Skip(f + 6).Take((w < 0 ? nodes.Count : w) - f - 6).ToList() };
+                var rest = nodes.Take(f + 1).Concat(new[] { nodes[f + 4], new N { K = 'w', S = "WHERE" }, on }).ToList();
+                if (w >= 0) rest.AddRange(new[] { new N { K = 'w', S = "AND" }, new N { K = 'g', Kids = nodes.Skip(w + 1).ToList() } });
+                nodes = rest;
+            }
+            // UPDATE t SET c = e, ... FROM <joins holding t, as t or t a, also inside a first (...)>
+            // [WHERE w]: T-SQL updates the rows of t that the joins give. PostgreSQL would join the
+            // target with a second copy (names ambiguous, or the table twice), so the values come
+            // from the joins in a subquery tied to the target row through ctid:
+            // UPDATE t AS tsql_u SET (c, ...) = (SELECT e, ... FROM <joins> WHERE a.ctid = tsql_u.ctid
+            // [AND (w)] LIMIT 1) WHERE tsql_u.ctid IN (SELECT a.ctid FROM <joins> [WHERE (w)]).
+            else if (bUpdate && mTargetInFrom(nodes, f, nodes[1].S) is string a)
+            {
+                var from = nodes.Skip(f + 1).Take((w < 0 ? nodes.Count : w) - f - 1).ToList();
+                var where = w < 0 ? new List<N>() : new List<N> { new N { K = 'w', S = "AND" }, new N { K = 'g', Kids = nodes.Skip(w + 1).ToList() } };
+                // A lone value stays a plain assignment (its type is the column's).
+                var cols = new List<N>();
+                var vals = new List<N> { new N { K = 'w', S = "SELECT" } };
+                var plain = new List<N>();
+                foreach (var set in Args(nodes.Skip(3).Take(f - 3).ToList()))
                 {
-                    int q = 0, w = nodes.FindIndex(n => Is(n, "WHERE"));
-                    var tie = Parse(nodes[1].S + ".ctid = " + a.S + ".ctid", ref q, false);
-                    if (w < 0) nodes.AddRange(new[] { new N { K = 'w', S = "WHERE" } }.Concat(tie));
-                    else nodes = nodes.Take(w + 1).Concat(new[] { new N { K = 'g', Kids = nodes.Skip(w + 1).ToList() }, new N { K = 'w', S = "AND" } }).Concat(tie).ToList();
+                    int eq = set.FindIndex(n => n.S == "=");
+                    var into = set.Count == eq + 2 && (set[eq + 1].K != 'w' || Is(set[eq + 1], "NULL")) ? plain : cols;
+                    if (into.Count > 0) into.Add(new N { K = 'o', S = "," });
+                    if (into == plain) { plain.AddRange(new[] { set[eq - 1], set[eq], set[eq + 1] }); continue; }
+                    if (vals.Count > 1) vals.Add(new N { K = 'o', S = "," });
+                    cols.Add(set[eq - 1]);
+                    vals.AddRange(set.Skip(eq + 1));
                 }
-                // UPDATE t SET ... FROM t INNER JOIN x ON c [WHERE w]: the rows of t itself, so
-                // FROM x WHERE (c) [AND (w)].
-                else if (Is(a, "INNER") && f + 5 < nodes.Count && Is(nodes[f + 3], "JOIN") && Is(nodes[f + 5], "ON"))
+                N W(string s) => new N { K = 'w', S = s };
+                vals.Add(W("FROM"));
+                vals.AddRange(from);
+                vals.AddRange(new[] { W("WHERE"), W(a + ".ctid"), new N { K = 'o', S = "=" }, W("tsql_u.ctid") }.Concat(where));
+                vals.AddRange(new[] { W("LIMIT"), new N { K = 'n', S = "1" } });
+                var ids = new List<N> { W("SELECT"), W(a + ".ctid"), W("FROM") }.Concat(from).ToList();
+                if (w >= 0) ids.AddRange(new[] { W("WHERE"), where[1] });
+                var upd = new List<N> { nodes[0], nodes[1], W("AS"), W("tsql_u"), nodes[2] }.Concat(plain).ToList();
+                if (cols.Count > 0)
                 {
-                    int w = nodes.FindIndex(n => Is(n, "WHERE"));
-                    var on = new N { K = 'g', Kids = nodes.Skip(f + 6).Take((w < 0 ? nodes.Count : w) - f - 6).ToList() };
-                    var rest = nodes.Take(f + 1).Concat(new[] { nodes[f + 4], new N { K = 'w', S = "WHERE" }, on }).ToList();
-                    if (w >= 0) rest.AddRange(new[] { new N { K = 'w', S = "AND" }, new N { K = 'g', Kids = nodes.Skip(w + 1).ToList() } });
-                    nodes = rest;
+                    if (plain.Count > 0) upd.Add(new N { K = 'o', S = "," });
+                    upd.AddRange(new[] { new N { K = 'g', Kids = cols }, new N { K = 'o', S = "=" }, new N { K = 'g', Kids = vals } });
                 }
+                nodes = upd.Concat(new[] { W("WHERE"), W("tsql_u.ctid"), W("IN"), new N { K = 'g', Kids = ids } }).ToList();
             }
             // UPDATE t SET t.a = 1: PostgreSQL takes no table name before a SET column.
             if (nodes.Count > 2 && Is(nodes[0], "UPDATE"))
@@ -157,6 +184,16 @@ namespace SqlServer
 
         static List<N> Unqualify(List<N> k) =>
             k.Where((n, j) => !((n.K == 'w' || n.K == 'q') && j + 1 < k.Count && k[j + 1].S == ".") && !(n.S == "." && j > 0 && (k[j - 1].K == 'w' || k[j - 1].K == 'q'))).ToList();
+
+        // The name the target t of an UPDATE goes by in its FROM (its alias, or t), where the FROM
+        // starts with t or with a group that starts with it; else null.
+        static string mTargetInFrom(List<N> nodes, int f, string t)
+        {
+            var L = f + 1 < nodes.Count && nodes[f + 1].K == 'g' ? nodes[f + 1].Kids : nodes.Skip(f + 1).ToList();
+            if (L.Count == 0 || !Is(L[0], t)) return null;
+            N a = L.Count > 2 && Is(L[1], "AS") ? L[2] : L.Count > 1 ? L[1] : null;
+            return a != null && a.K == 'w' && !new[] { "WHERE", "INNER", "LEFT", "RIGHT", "JOIN", "CROSS", "FULL", "ON", "WITH" }.Any(k => Is(a, k)) ? a.S : t;
+        }
 
         static bool At(string s, int p, char c) => p < s.Length && s[p] == c;
 
