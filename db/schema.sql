@@ -1395,7 +1395,7 @@ ALTER TABLE tdOpenItemsDebtMain ADD COLUMN IF NOT EXISTS OpenItemNr varchar(50),
   ADD COLUMN IF NOT EXISTS SumInvoiced numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumInvoicedInternal numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS SumPayed numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPayedInternal numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS SumCashDiscount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumCashDiscountInternal numeric(19,4) NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS Completed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReminderLevel integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Completed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReminderLevel integer DEFAULT 0,
   ADD COLUMN IF NOT EXISTS VATNotDue integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CreditCard varchar(50), ADD COLUMN IF NOT EXISTS CreditCardNumber varchar(50),
   ADD COLUMN IF NOT EXISTS CreditCardCheckNumber varchar(10), ADD COLUMN IF NOT EXISTS CreditCardValidTo integer, ADD COLUMN IF NOT EXISTS CreditCardPermission varchar(50),
   ADD COLUMN IF NOT EXISTS CreditCardHolder varchar(100), ADD COLUMN IF NOT EXISTS TaxKey integer, ADD COLUMN IF NOT EXISTS OPBankDataID integer,
@@ -2501,6 +2501,9 @@ CREATE TABLE IF NOT EXISTS tdReminderSourcesPosInterest (ReminderID integer, Ope
   Interest numeric(19,4));
 ALTER TABLE tdReminderResults ADD COLUMN IF NOT EXISTS LevelID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ConditionID integer,
   ADD COLUMN IF NOT EXISTS Language varchar(10), ADD COLUMN IF NOT EXISTS State smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdReminderResultsPos (ReminderID integer, OpenItemID integer, OpenItemSubID integer, DueDate timestamp,
+  ReminderLevel integer NOT NULL DEFAULT 0, Invoiced numeric(19,4) NOT NULL DEFAULT 0, Payed numeric(19,4) NOT NULL DEFAULT 0, InterestDays integer,
+  Interest numeric(19,4), DocumentDate timestamp, DocumentNr varchar(50), OpenItemNr varchar(50));
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('wfSysPrintVarTools.DataFunctions', 'Reminder', 1, 113, 4, 'dorrador.BusinessTasks.OpenItems.Reminders', 'dorrador.BusinessTasks.OpenItems.Reminders.PrintEvent'),
   ('SmartReports', 'LoadDataSource', 2, 113, 4, 'dorrador.BusinessTasks.OpenItems.Reminders', 'dorrador.BusinessTasks.OpenItems.Reminders.PrintEvent')

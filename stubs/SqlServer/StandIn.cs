@@ -154,6 +154,7 @@ namespace SqlServer
                 tx?.Save("tsql");
                 try
                 {
+                    mTextToPlace(c);
                     T result = run(c);
                     if (release) tx?.Release("tsql");
                     return result;
@@ -164,6 +165,28 @@ namespace SqlServer
                     if (e.SqlState == "23505")   // reported in SqlClient's words, which the callers look for
                         throw new StandInException("Violation of " + (e.ConstraintName?.EndsWith("_pkey") == true ? "PRIMARY KEY" : "UNIQUE KEY") + " constraint '" + e.ConstraintName + "'. " + e.MessageText, e);
                     throw;
+                }
+            }
+        }
+
+        // SQL Server converts a text parameter to the type of its place, NULL to NULL and an empty
+        // one to 0 for a number: where a text parameter is NULL or empty, the server is asked the
+        // types of the places.
+        static void mTextToPlace(NpgsqlCommand c)
+        {
+            bool Open(NpgsqlParameter p) => p.NpgsqlDbType == NpgsqlDbType.Text && (p.Value is DBNull || "".Equals(p.Value));
+            if (!c.Parameters.Any(Open)) return;
+            using (var d = new NpgsqlCommand(c.CommandText, c.Connection, c.Transaction))
+            {
+                try { NpgsqlCommandBuilder.DeriveParameters(d); }
+                catch (PostgresException) { c.Transaction?.Rollback("tsql"); return; }   // no one type per place: as given
+                foreach (NpgsqlParameter t in d.Parameters)
+                {
+                    if (!c.Parameters.TryGetValue(t.ParameterName, out var p) || !Open(p)) continue;
+                    object zero = t.NpgsqlDbType == NpgsqlDbType.Smallint ? (short)0 : t.NpgsqlDbType == NpgsqlDbType.Integer ? 0 : t.NpgsqlDbType == NpgsqlDbType.Bigint ? 0L
+                        : t.NpgsqlDbType == NpgsqlDbType.Numeric ? 0m : t.NpgsqlDbType == NpgsqlDbType.Double ? 0d : t.NpgsqlDbType == NpgsqlDbType.Real ? (object)0f : null;
+                    if (p.Value is DBNull) p.NpgsqlDbType = t.NpgsqlDbType;
+                    else if (zero != null) { p.NpgsqlDbType = t.NpgsqlDbType; p.Value = zero; }
                 }
             }
         }
