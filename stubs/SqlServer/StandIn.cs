@@ -126,7 +126,7 @@ namespace SqlServer
         {
             var names = new Dictionary<string, string>();
             var declared = ((StandInConnection)Connection).Declared;
-            return mRun(c => new StandInReader(c.ExecuteReader(behavior), names, declared), false, names);
+            return mRun(c => new StandInReader(c.ExecuteReader(behavior), names, declared, c.Transaction), false, names);
         }
 
         // The first row of a procedure's result gives its output parameters, column by name.
@@ -141,7 +141,8 @@ namespace SqlServer
         }
 
         // Runs the statement; inside a transaction a savepoint keeps a failed statement from
-        // aborting the whole transaction, which SQL Server leaves open after most errors.
+        // aborting the whole transaction, which SQL Server leaves open after most errors. The
+        // savepoint ends with the statement (a reader's when it is closed).
         T mRun<T>(Func<NpgsqlCommand, T> run, bool release, Dictionary<string, string> names = null)
         {
             var conn = (StandInConnection)Connection;
@@ -259,7 +260,18 @@ namespace SqlServer
     {
         readonly NpgsqlDataReader moInner;
         readonly Dictionary<string, string> moNames, moDeclared;
-        internal StandInReader(NpgsqlDataReader r, Dictionary<string, string> names, Dictionary<string, string> declared) { moInner = r; moNames = names; moDeclared = declared; }
+        NpgsqlTransaction moTx;
+        internal StandInReader(NpgsqlDataReader r, Dictionary<string, string> names, Dictionary<string, string> declared, NpgsqlTransaction tx) { moInner = r; moNames = names; moDeclared = declared; moTx = tx; }
+
+        // The savepoint the statement took inside a transaction ends with the reader.
+        void mEnd()
+        {
+            var tx = moTx;
+            moTx = null;
+            if (tx == null || tx.IsCompleted) return;
+            try { tx.Release("tsql"); }
+            catch (PostgresException) { tx.Rollback("tsql"); }   // the reading failed: the transaction goes on without it
+        }
 
         public override string GetName(int i) => moNames.TryGetValue(moInner.GetName(i), out var s) || (moDeclared != null && moDeclared.TryGetValue(moInner.GetName(i), out s)) ? s : moInner.GetName(i);
         public override int GetOrdinal(string name)
@@ -293,7 +305,7 @@ namespace SqlServer
         public override int RecordsAffected => moInner.RecordsAffected;
         public override bool Read() => moInner.Read();
         public override bool NextResult() => moInner.NextResult();
-        public override void Close() => moInner.Close();
+        public override void Close() { moInner.Close(); mEnd(); }
         public override object GetValue(int i) => moInner.GetValue(i);
         public override int GetValues(object[] values) => moInner.GetValues(values);
         public override bool IsDBNull(int i) => moInner.IsDBNull(i);
@@ -315,6 +327,6 @@ namespace SqlServer
         public override string GetString(int i) => Convert.ToString(GetValue(i), CultureInfo.InvariantCulture);
         public override long GetBytes(int i, long o, byte[] b, int bo, int l) => moInner.GetBytes(i, o, b, bo, l);
         public override long GetChars(int i, long o, char[] b, int bo, int l) => moInner.GetChars(i, o, b, bo, l);
-        protected override void Dispose(bool disposing) { if (disposing) moInner.Dispose(); }
+        protected override void Dispose(bool disposing) { if (disposing) { moInner.Dispose(); mEnd(); } }
     }
 }
