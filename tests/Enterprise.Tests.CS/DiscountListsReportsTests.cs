@@ -24,13 +24,15 @@ public class DiscountListsReportsTests
         string sInfo = "";
 
         var oLists = goReport(oClientInfo, "DiscountListsList");
-        string sParams = "<DlgParams><cboOrder>$1.DiscountListDesc</cboOrder><FilterClause>dl.DiscountListID BETWEEN 2300001 AND 2300002</FilterClause></DlgParams>";
-        Assert.True(oLists.glGetRptPageCount(oClientInfo, sParams, ref sInfo) >= 1);
-        var rs = oLists.grsGetRptBody(oClientInfo, sParams, 1);
+        string sParams = "<DlgParams><cboOrder>$1.DiscountListDesc</cboOrder></DlgParams>";
+        int lPages = oLists.glGetRptPageCount(oClientInfo, sParams, ref sInfo);
+        Assert.True(lPages >= 1);
         string sRows = "";
-        for (; !rs.EOF; rs.MoveNext())
-            if (rs["DiscountListDesc"].sValue.StartsWith("R23"))
-                sRows += rs["DiscountListDesc"].sValue + ":" + rs["ActionDiscountList"].sValue + ";";
+        Recordset rs;
+        for (int lPage = 1; lPage <= lPages; lPage++)
+            for (rs = oLists.grsGetRptBody(oClientInfo, sParams, lPage); !rs.EOF; rs.MoveNext())
+                if (rs["DiscountListDesc"].sValue.StartsWith("R23"))
+                    sRows += rs["DiscountListDesc"].sValue + ":" + rs["ActionDiscountList"].sValue + ";";
         Assert.Equal("R23 Aktion:;R23 Standard:R23 Aktion;", sRows);
 
         var oProducts = goReport(oClientInfo, "DiscountLists");
