@@ -87,14 +87,14 @@ namespace SqlServer
             {
                 var from = nodes.Skip(f + 1).Take((w < 0 ? nodes.Count : w) - f - 1).ToList();
                 var where = w < 0 ? new List<N>() : new List<N> { new N { K = 'w', S = "AND" }, new N { K = 'g', Kids = nodes.Skip(w + 1).ToList() } };
-                // A lone value stays a plain assignment (its type is the column's).
+                // A lone value or parameter stays a plain assignment (its type is the column's).
                 var cols = new List<N>();
                 var vals = new List<N> { new N { K = 'w', S = "SELECT" } };
                 var plain = new List<N>();
                 foreach (var set in Args(nodes.Skip(3).Take(f - 3).ToList()))
                 {
                     int eq = set.FindIndex(n => n.S == "=");
-                    var into = set.Count == eq + 2 && (set[eq + 1].K != 'w' || Is(set[eq + 1], "NULL")) ? plain : cols;
+                    var into = set.Count == eq + 2 && (set[eq + 1].K != 'w' || Is(set[eq + 1], "NULL") || set[eq + 1].S.StartsWith("@")) ? plain : cols;
                     if (into.Count > 0) into.Add(new N { K = 'o', S = "," });
                     if (into == plain) { plain.AddRange(new[] { set[eq - 1], set[eq], set[eq + 1] }); continue; }
                     if (vals.Count > 1) vals.Add(new N { K = 'o', S = "," });
