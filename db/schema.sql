@@ -87,7 +87,8 @@ CREATE TABLE tsErrorLog (
   CallStack    text
 );
 
-CREATE TABLE tsTempGeneral (UserInitials varchar(50), TempType varchar(50), MainID integer);
+CREATE TABLE tsTempGeneral (UserInitials varchar(50), TempType varchar(50), MainID integer, ID1 integer, ID2 integer, Date1 timestamp,
+  Desc1 varchar(255), Desc2 varchar(255), Desc3 varchar(255));
 
 CREATE TABLE tsClientLogoffEvents (
   EventIndex           integer PRIMARY KEY,
@@ -174,8 +175,18 @@ CREATE TABLE tsPlaceholders (
   PlaceholderRelFieldValueTyp integer NOT NULL DEFAULT 0,
   PlaceholderRelDestTyp       integer NOT NULL DEFAULT 0,
   PlaceholderRelDestTable     varchar(255),
-  PlaceholderRelDestField     varchar(255)
+  PlaceholderRelDestField     varchar(255),
+  PlaceholderDesc             varchar(255),
+  PartnerID                   varchar(50),
+  ModuleID                    varchar(50),
+  Displayed                   smallint NOT NULL DEFAULT 0,
+  Newsletter                  smallint NOT NULL DEFAULT 0
 );
+
+-- The program's constants (GeneralProperties.gvntGetSysConstant) and the descriptions of table
+-- columns (Dictionary.gsGetDBFieldDescription).
+CREATE TABLE tsSysConstants (ConstantName varchar(100) PRIMARY KEY, ConstantValue text);
+CREATE TABLE tsDBFieldDescriptions (TableName varchar(255), FieldName varchar(255), FieldDesc varchar(255), PRIMARY KEY (TableName, FieldName));
 
 -- ---------------------------------------------------------------------------------------------
 -- 159 Sys.Permissions: base data, task permissions, user groups, add-in modules
@@ -210,6 +221,40 @@ CREATE TABLE tsUserGroupMembers (
   PRIMARY KEY (UserGroup, MemberName, MemberType)
 );
 
+-- With UsePermissions on, a user's rights per division, financial year and dialog field, and the
+-- entity permissions; a right not set is allowed (DefaultAllowed), one set to FORBIDDEN (2) denies.
+-- The administrator (AdminUser) keeps every right.
+CREATE TABLE tsSecDivisionPermissionUsers (DivisionNr integer, UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  UserRight integer NOT NULL DEFAULT 0, PRIMARY KEY (DivisionNr, UserName, UserType));
+CREATE TABLE tsSecYearPermissionUsers (FinancialYear integer, UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  UserRight integer NOT NULL DEFAULT 0, PRIMARY KEY (FinancialYear, UserName, UserType));
+CREATE TABLE tsSecFieldPermissions (PermissionName varchar(255) PRIMARY KEY, PermissionTree varchar(255), PermissionDesc varchar(255));
+CREATE TABLE tsSecFieldPermissionUsers (PermissionName varchar(255), UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  DivisionNr integer NOT NULL DEFAULT 0, UserRightRead integer NOT NULL DEFAULT 0, UserRightUpdate integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (PermissionName, UserName, UserType, DivisionNr));
+CREATE TABLE tsSecRecordPermissions (EntityID integer, FieldName varchar(100), UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  CheckPermissions smallint NOT NULL DEFAULT 0, CheckDenyPermissions smallint NOT NULL DEFAULT 0, PRIMARY KEY (EntityID, FieldName, UserName, UserType));
+CREATE TABLE tsSecRecordWritePermissions (EntityID integer, FieldName varchar(100), UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  CheckPermissions smallint NOT NULL DEFAULT 0, CheckDenyPermissions smallint NOT NULL DEFAULT 0, PRIMARY KEY (EntityID, FieldName, UserName, UserType));
+CREATE TABLE IF NOT EXISTS tsEntityPermissions (EntityID integer, FieldName varchar(100), PermissionDesc varchar(255), ReferenceEntity varchar(100),
+  Edition varchar(255), FieldType integer NOT NULL DEFAULT 0, PRIMARY KEY (EntityID, FieldName));
+CREATE TABLE IF NOT EXISTS tsEntityMethods (EntityName varchar(100), MethodName varchar(100), MethodIndex integer NOT NULL DEFAULT 0,
+  MethodDesc varchar(255), Edition varchar(255), NotEdition varchar(255), PartnerID varchar(50), ModuleID varchar(50),
+  ShowInBaseDialog smallint NOT NULL DEFAULT 0, ShowInContext smallint NOT NULL DEFAULT 0, PRIMARY KEY (EntityName, MethodName));
+CREATE TABLE IF NOT EXISTS tsTabModules (ModuleName varchar(100) PRIMARY KEY, ModuleDesc varchar(255), ImageName varchar(255),
+  PagePath varchar(255), WindowOpenType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tsPhoneModules (ModuleName varchar(100) PRIMARY KEY, ModuleDesc varchar(255), ParentModule varchar(100),
+  ShowIndex integer NOT NULL DEFAULT 0);
+INSERT INTO tsSecBaseData (PropertyName, PropertyValue) VALUES ('UsePermissions', '-1'), ('DefaultAllowed', '-1');
+
+-- 008 the user-permission report (server process UserPermissions): one row a right of the user
+-- or group asked for, kept per reporting user.
+CREATE TABLE tsTempUserPermissions (EntryID integer PRIMARY KEY, ReportingUser varchar(50), PermType varchar(50), PermTypeDesc varchar(255),
+  UserInitials varchar(50), UserType integer NOT NULL DEFAULT 0, UserDesc varchar(255), PermissionName varchar(255),
+  PermissionDesc varchar(255), PermissionValueDesc varchar(500), DivisionNr integer NOT NULL DEFAULT 0);
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize)
+VALUES ('UserPermissions', 'dorraDor.FrontendSystem.Permission', 'dorraDor.FrontendSystem.Permission.UserPermissionsServerProcess', 1);
+
 CREATE TABLE tsAddInModules (
   PartnerID       varchar(50),
   ModuleID        varchar(50),
@@ -229,6 +274,12 @@ CREATE TABLE tsDocumentTypes (
   DocumentExtension   varchar(20),
   ShowAsHTML          smallint NOT NULL DEFAULT 0
 );
+
+-- A personal document folder's owner (DocPermissions.gbCheckFolderPermission) and the users given
+-- a document (gbDelPermUser).
+CREATE TABLE tdDocumentGroupsPersonal (GroupID integer PRIMARY KEY, UserInitials varchar(50));
+CREATE TABLE tdDocumentPermissionUsers (DocumentID integer, UserName varchar(50), UserType integer NOT NULL DEFAULT 0,
+  Permission integer NOT NULL DEFAULT 0, PRIMARY KEY (DocumentID, UserName, UserType));
 
 CREATE TABLE tdDocuments (
   DocumentID       integer PRIMARY KEY,
@@ -313,6 +364,9 @@ CREATE TABLE tdMailContents (ContentID integer PRIMARY KEY, PrivateDocID integer
 -- What deleting a document clears besides its own rows.
 CREATE TABLE IF NOT EXISTS tdWebShopProductDocuments (ProductID integer, DocumentID integer, PRIMARY KEY (ProductID, DocumentID));
 CREATE TABLE IF NOT EXISTS tdProductCatalogs (CatalogID integer PRIMARY KEY);
+-- 097 (issue 27): a catalog's direct name, also per language, which WPProductCatalogs keeps unique.
+ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS DirectCallName varchar(255);
+CREATE TABLE IF NOT EXISTS tdProductCatalogDesc (CatalogID integer, LanguageID varchar(10), DirectCallName varchar(255), PRIMARY KEY (CatalogID, LanguageID));
 ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS DocumentIDLarge integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DocumentIDSmall integer NOT NULL DEFAULT 0;
 
 -- The handler that back-fills document sizes when a workplace starts, and the server process
@@ -344,7 +398,16 @@ CREATE TABLE tdWarehouses (
   WarehouseDesc  varchar(100),
   WarehouseGroup varchar(100),
   ParentID       integer NOT NULL DEFAULT 0,
-  MainParentID   integer
+  MainParentID   integer,
+  ShortDesc      varchar(50),
+  DimensionID    integer NOT NULL DEFAULT 0,
+  DimensionNumber integer NOT NULL DEFAULT 0,
+  WarehouseDeviceType integer NOT NULL DEFAULT 0,
+  TemplateID     integer NOT NULL DEFAULT 0,
+  CreationDate   timestamp,
+  CreationUser   varchar(50),
+  ChangeDate     timestamp,
+  ChangeUser     varchar(50)
 );
 CREATE TABLE tdWarehouseGroups (WarehouseGroupName varchar(100) PRIMARY KEY, WarehouseGroupTree varchar(255));
 CREATE TABLE tdWarehouseDivisions (WarehouseID integer, DivisionID integer, PRIMARY KEY (WarehouseID, DivisionID));
@@ -354,7 +417,8 @@ CREATE TABLE tdProducts (
   ProductNumber  varchar(100),
   ProductGroup   varchar(100),
   MainSupplier   integer NOT NULL DEFAULT 0,
-  ManufacturerID integer NOT NULL DEFAULT 0
+  ManufacturerID integer NOT NULL DEFAULT 0,
+  ProductionUnit varchar(50)
 );
 CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255));
 
@@ -362,7 +426,8 @@ CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, Product
 -- Rows: the database, its administrator and one client session as a successful login leaves
 -- them (License.gbCreateClientInfo and gbSetClientInfoDatabase build the packed ClientInfo:
 -- tab-separated system, data and global connections, division, booking date, period, user,
--- language, status 2 = connected, data source type 0 and version 70).
+-- language, status 2 = connected, data source type 0 and version 70; Tools.gbLogin sets the
+-- booking date to today and the period to today's, year * 1000 + month without a tdPeriods row).
 -- The administrator's password is "admin" (UserPwd's hash of it).
 -- ---------------------------------------------------------------------------------------------
 INSERT INTO tsDatabases (DatabaseName, ServerName, DBName) VALUES ('enterprise', 'pgsql:127.0.0.1', 'enterprise');
@@ -373,7 +438,7 @@ INSERT INTO tsSecBaseData (PropertyName, PropertyValue) VALUES ('AdminUser', 'AD
 
 INSERT INTO tsClients (ClientID, FirstAccess, LastAccess, UserInitials, ClientInfo)
 SELECT 'wf00000000-0000-0000-0000-000000000001', LOCALTIMESTAMP, LOCALTIMESTAMP, 'ADM',
-       concat_ws(chr(9), c, c, c, '1', '', '0', 'ADM', 'DE', '2', '0', '70', '', '')
+       concat_ws(chr(9), c, c, c, '1', to_char(CURRENT_DATE, 'YYYYMMDD'), (EXTRACT(YEAR FROM CURRENT_DATE) * 1000 + EXTRACT(MONTH FROM CURRENT_DATE))::integer, 'ADM', 'DE', '2', '0', '70', '', '')
 FROM (SELECT 'Provider=SQLOLEDB;Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise' AS c) s;
 
 -- ---------------------------------------------------------------------------------------------
@@ -604,9 +669,9 @@ CREATE TABLE tdWebShopProductInvalidDirectName (
   DeletedProductMatchcode varchar(100)
 );
 
-INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType) VALUES
-  ('Addresses', 1000, 'tdAddresses', 'AddressID', 1), ('Customers', 1100, 'tdCustomers', 'CustomerID', 1),
-  ('Products', 2000, 'tdProducts', 'ProductID', 1)
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, UniqueField) VALUES
+  ('Addresses', 1000, 'tdAddresses', 'AddressID', 1, NULL), ('Customers', 1100, 'tdCustomers', 'CustomerID', 1, NULL),
+  ('Products', 2000, 'tdProducts', 'ProductID', 1, 'ProductNumber')
 ON CONFLICT (EntityName) DO NOTHING;
 INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DescriptionField) VALUES
   ('ProductGroups', 2100, 'tdProductGroups', 'ProductGroupName', 0, 'ProductGroupName')
@@ -628,7 +693,7 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
 -- dimensions, its variants and the dimension values of each variant
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE tdDimensionTypes (DimensionTypeID integer PRIMARY KEY, DimensionTypeDesc varchar(100), IsCharge smallint NOT NULL DEFAULT 0, IsSerialNumber smallint NOT NULL DEFAULT 0);
-CREATE TABLE tdDimensions (DimensionID integer PRIMARY KEY, DimensionName varchar(100), DimensionType integer NOT NULL DEFAULT 0, Mandetory smallint NOT NULL DEFAULT -1, OrderIndex integer NOT NULL DEFAULT 0);
+CREATE TABLE tdDimensions (DimensionID integer PRIMARY KEY, DimensionName varchar(100), DimensionDesc varchar(255), DimensionType integer NOT NULL DEFAULT 0, Mandetory smallint NOT NULL DEFAULT -1, OrderIndex integer NOT NULL DEFAULT 0);
 CREATE TABLE tdDimensionValues (ValueID integer PRIMARY KEY, DimensionID integer, ValueDesc varchar(255), OrderIndex integer NOT NULL DEFAULT 0);
 CREATE TABLE tdCharges (ChargeID integer PRIMARY KEY, ChargeNumber varchar(100), ProductID integer);
 CREATE TABLE tdProductDimensions (
@@ -678,6 +743,9 @@ INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords)
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('Assets', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_UniqueNumberValidation'),
   ('Assets', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_AccrualDataValidation');
+-- The depreciation variants that the variant checks read (issue 27).
+CREATE TABLE IF NOT EXISTS tdAssetAccrualVariants (AssetAccrualVariantID integer PRIMARY KEY, AssetAccrualVariantName varchar(100),
+  AccrualType integer NOT NULL DEFAULT 0, BookingInterval integer NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- Accounting (issue 13): 086 Balance, 053 Cost, 057 PaymentSEPA, 109 Konfipay. Periods and user
@@ -686,13 +754,11 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
 CREATE TABLE IF NOT EXISTS tdPeriods (Period integer PRIMARY KEY, PeriodDesc varchar(50), StartDate timestamp, EndDate timestamp,
   PeriodClosed smallint NOT NULL DEFAULT 0, PeriodLocked smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tsUserPreferences (Preference varchar(255), UserName varchar(50), PrefValue text, PRIMARY KEY (Preference, UserName));
-CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY);
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Name1 varchar(100);
 CREATE TABLE IF NOT EXISTS tdSuppliers (SupplierID integer PRIMARY KEY);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierNumber varchar(50);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0;
 -- 053: cost centres and objectives, cost booking sessions and positions, their cost postings
-CREATE TABLE IF NOT EXISTS tdBaseNumberFormats (EntityName varchar(100) PRIMARY KEY);
 ALTER TABLE tdBaseNumberFormats ADD COLUMN IF NOT EXISTS NumberPrefix varchar(20);
 CREATE TABLE IF NOT EXISTS tdImpersonalAccounts (AccountID integer PRIMARY KEY, AccountNumber varchar(20), AccountDesc varchar(100));
 CREATE TABLE tdCostCenter (CostCenterID integer PRIMARY KEY, CostCenterNumber varchar(20));
@@ -736,6 +802,23 @@ ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS SumPosID integer;
 ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS OpenItemChanged smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdDebitAdviceBaseData (BaseDataName varchar(100), DivisionNr integer, BaseDataValue varchar(255),
   PRIMARY KEY (BaseDataName, DivisionNr));
+-- 057: debit advice batches (SEPAAdvice) and customer payment batches (SEPADebtPayment), their positions
+CREATE TABLE IF NOT EXISTS tdDebitAdviceBatches (BatchID integer PRIMARY KEY, BatchNumber varchar(50), BatchState integer NOT NULL DEFAULT 0,
+  DivisionNumber integer, DueDate timestamp, BookingDate timestamp, SEPAAdviceType integer NOT NULL DEFAULT 0, OutputType integer,
+  BankAccountID integer, OutputContent bytea, OutputFileName varchar(255), OutputReportData text,
+  BatchDesc varchar(255), CreationDate timestamp, CreationUser varchar(50), DueToDate timestamp, ProposalParams text, SEPASequenceType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDebitAdviceBatchPos (PosID integer PRIMARY KEY);
+ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS CustomerBankID integer,
+  ADD COLUMN IF NOT EXISTS DebitAdviceDesc varchar(255), ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS DebitAdviceAmount numeric(19,4),
+  ADD COLUMN IF NOT EXISTS SumPosID integer, ADD COLUMN IF NOT EXISTS ErrorText text;
+CREATE TABLE IF NOT EXISTS tdPaymentDebtBatches (BatchID integer PRIMARY KEY, BatchNumber varchar(50), BatchState integer NOT NULL DEFAULT 0,
+  DivisionNumber integer, DueDate timestamp, BookingDate timestamp, OutputType integer, BankAccountID integer, OutputContent bytea,
+  OutputFileName varchar(255), OutputReportData text,
+  BatchDesc varchar(255), CreationDate timestamp, CreationUser varchar(50), ProposalParams text);
+CREATE TABLE IF NOT EXISTS tdPaymentDebtBatchPos (PosID integer PRIMARY KEY);
+ALTER TABLE tdPaymentDebtBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS CustomerBankID integer,
+  ADD COLUMN IF NOT EXISTS PaymentDesc varchar(255), ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS PaymentAmount numeric(19,4),
+  ADD COLUMN IF NOT EXISTS SumPosID integer, ADD COLUMN IF NOT EXISTS ProcessFlag integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ErrorText text;
 -- 057: the SEPA file of a payment batch is written by SEPAPayment, a before-handler of the
 -- payment proposal's batch processing (056 PaymentProposalProcess raises it).
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
@@ -926,10 +1009,162 @@ CREATE TABLE IF NOT EXISTS tdCountries (CountryID varchar(10) PRIMARY KEY);
 ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS Webshopdefault smallint NOT NULL DEFAULT 0;
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('Countries', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Countries');
+-- 097 SupportCases: the support case dialog's save (SupportCase: a new case with the next ID, or
+-- one loaded by its ID; the dialog's values, a field left out cleared, written to tdSupportCases).
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('SupportCases', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SupportCases');
 -- 101 SalesAlternativePosTypes: one default alternative position type.
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosAlternativeTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(100), DefaultType smallint NOT NULL DEFAULT 0);
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('SalesAlternativePosTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.SalesAlternativePosTypes');
+-- The other save plug-ins of 021, 094-101 (issue 27), each on the page of its dialog. A plug-in
+-- that works on the record the page saved (sNewRecordID) follows the General save of its table.
+-- 094: liquidity schemas (their positions: 055) and the lines of cost objective allocations.
+CREATE TABLE IF NOT EXISTS tdLiquiditySchema (SchemaID integer PRIMARY KEY, SchemaDesc varchar(255), CreationDate timestamp, CreationUser varchar(50),
+  ChangeDate timestamp, ChangeUser varchar(50));
+CREATE TABLE IF NOT EXISTS tdCostObjectiveAllocationPos (PosID integer PRIMARY KEY, AllocationID integer, CostID integer, PosValue numeric(19,4));
+-- 098: the languages of users and their internal numbers; the accounts' sub-account and posting
+-- columns that 094's checks read.
+CREATE TABLE IF NOT EXISTS tdUserLanguages (LanguageID varchar(10) PRIMARY KEY, LanguageDesc varchar(100), LanguageInternalID integer NOT NULL DEFAULT 0,
+  ExternalID varchar(50));
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS DirectPosting smallint NOT NULL DEFAULT -1, ADD COLUMN IF NOT EXISTS IsSubAccount smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS MainAccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 0;
+-- The descriptions of table columns that messages name (158 Dictionary.gsGetDBFieldDescription).
+INSERT INTO tsDBFieldDescriptions (TableName, FieldName, FieldDesc) VALUES ('tdReminderLevels', 'LevelNumber', 'Mahnstufe') ON CONFLICT DO NOTHING;
+-- 101: purchase order states beside the sales ones (their lock columns and the position texts'
+-- catalog columns where those tables are made).
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderStates (StateID integer PRIMARY KEY, StateDesc varchar(100), DefaultState smallint NOT NULL DEFAULT 0,
+  TransferAccounting smallint NOT NULL DEFAULT 0, TransformLock smallint NOT NULL DEFAULT 0);
+-- 095: whether a country's VAT ids are checked for their format (no row: checked).
+CREATE TABLE IF NOT EXISTS tdTaxEUCountries (CountryID varchar(10) PRIMARY KEY);
+ALTER TABLE tdTaxEUCountries ADD COLUMN IF NOT EXISTS CheckFormatVAT smallint NOT NULL DEFAULT -1;
+-- An entity's inactive flag, which a role's change of InActive carries to its address.
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS DBInActiveField varchar(100);
+-- The role rows the address dialogs write, with who created and changed them.
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
+  ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS EUVATCheckID varchar(100);
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierGroup varchar(50), ADD COLUMN IF NOT EXISTS CreationDate timestamp,
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+-- 095: an address dialog saves the address (ForeignAddress, whose edit name says the role) and
+-- hands its ID on (sNewParentID) to the save of the role's own row; its contacts page (the page
+-- of AddressesContacts.asp in tsBaseEditPages) saves the address's contacts.
+CREATE TABLE IF NOT EXISTS tsBaseEditPages (BaseEditName varchar(100), PageIndex integer NOT NULL DEFAULT 0, PageASP varchar(255), PRIMARY KEY (BaseEditName, PageIndex));
+INSERT INTO tsBaseEditPages (BaseEditName, PageIndex, PageASP) VALUES ('BaseAddresses', 1, 'Addresses/AddressesContacts.asp'),
+  ('BaseCustomers', 2, 'Addresses/AddressesContacts.asp'), ('BaseSuppliers', 1, 'Addresses/AddressesContacts.asp'),
+  ('BaseProspects', 1, 'Addresses/AddressesContacts.asp'), ('BaseRepresentatives', 1, 'Addresses/AddressesContacts.asp') ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES
+  ('BaseAddresses', 'Adressen', 'Addresses', -1), ('BaseCustomers', 'Kunden', 'Customers', -1), ('BaseSuppliers', 'Lieferanten', 'Suppliers', -1),
+  ('BaseProspects', 'Interessenten', 'Prospects', -1), ('BaseRepresentatives', 'Vertreter', 'Representatives', -1),
+  ('BaseEmployees', 'Mitarbeiter', 'Employees', -1), ('BaseCompetitors', 'Wettbewerber', 'Competitors', -1), ('BasePartners', 'Partner', 'Partners', -1),
+  ('BaseProducts', 'Artikel', 'Products', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('BaseAddresses', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseCustomers', 1, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopCustomers'),
+  ('BaseSuppliers', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseSuppliers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.SuppliersMain'),
+  ('BaseProspects', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseProspects', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Prospects'),
+  ('BaseRepresentatives', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseRepresentatives', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Representatives'),
+  ('BaseEmployees', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseEmployees', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Employees'),
+  ('BaseCompetitors', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BaseCompetitors', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.CompetitorsMain'),
+  ('BasePartners', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress'),
+  ('BasePartners', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Partners'),
+  ('BaseAddresses', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+  ('BaseCustomers', 2, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+  ('BaseSuppliers', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+  ('BaseProspects', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+  ('BaseRepresentatives', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.Contacts'),
+-- 100: the product dialog (page 0 the product; 1 valuation; 2 variants; 3 the web shop's data and
+-- documents).
+  ('BaseProducts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductMain'),
+  ('BaseProducts', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductValuation'),
+  ('BaseProducts', 2, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductVariants'),
+  ('BaseProducts', 3, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopProducts'),
+  ('BaseProducts', 3, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopDocuments'),
+-- 021, 094, 096-099, 101: plug-ins that save their own table or check before the save (below:
+-- a page saved by General, whose rows all name the page's table as General and ChangeLog read it).
+  ('ResourcePlannings', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Resources', 'dorrador.BusinessTasks.Base.Updates.Resources.Plannings'),
+  ('CostObjectiveAllocations', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.CostObjectiveAllocations'),
+  ('BankImportTemplates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImportTemplates'),
+  ('LiquiditySchemas', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.Liquidity'),
+  ('AssetAccrualVariants', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetAccrualVariants_RangeValidation'),
+  ('AssetAccrualVariants', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetAccrualVariants_TypeIntervalValidation'),
+  ('AssetBookingTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetBookingTypes_SystemTypeValidation'),
+  ('Documents', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Documents'),
+  ('ReminderLevels', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.ReminderLevels'),
+  ('SCShops', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SCShops'),
+  ('PublicAppointmentProposals', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.PublicAppointmentProposals'),
+  ('SalesContacts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.SalesContacts'),
+  ('TargetGroups', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.TargetGroups'),
+  ('BasePurchaseOrderStates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.OrderStates'),
+  ('BaseSalesOrderStates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.OrderStates'),
+  ('PosTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PosTexts'),
+  ('ThresholdPriceLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.ThresholdPriceLists'),
+  ('SalesOrderContracts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.LinkedContract')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES
+  ('ImpersonalAccounts', 'Sachkonten', 'ImpersonalAccounts', -1), ('DataViewTables', 'Datensichten', 'DataViewTables', -1),
+  ('Dimensions', 'Dimensionen', 'Dimensions', -1), ('KnowledgeBase', 'Wissensdatenbank', 'KnowledgeBase', -1),
+  ('MailFolders', 'Postfächer', 'MailFolders', -1), ('OrderTexts', 'Belegtexte', 'OrderTexts', -1),
+  ('SCProductProfiles', 'Artikelprofile', 'SCProductProfiles', -1), ('WPProductCatalogs', 'Artikelkataloge', 'WPProductCatalogs', -1),
+  ('WPTexts', 'Texte', 'WPTexts', -1), ('Warehouses', 'Lager', 'Warehouses', -1), ('Divisions', 'Betriebsstätten', 'Divisions', -1),
+  ('MailTemplates', 'Mailvorlagen', 'MailTemplates', -1), ('DeliveryExports', 'Lieferexporte', 'DeliveryExports', -1),
+  ('DiscountLists', 'Rabattlisten', 'DiscountLists', -1), ('PriceLists', 'Preislisten', 'PriceLists', -1),
+  ('DiscountMatrixMain', 'Rabattmatrizen', 'DiscountMatrixMain', -1), ('PriceGroupsCustomers', 'Kundenpreisgruppen', 'PriceGroupsCustomers', -1),
+  ('PriceGroupsProducts', 'Artikelpreisgruppen', 'PriceGroupsProducts', -1), ('UserLanguages', 'Sprachen', 'UserLanguages', -1)
+ON CONFLICT DO NOTHING;
+-- The customer page ends with the change log of the customer (098 ChangeLog: the fields of the
+-- page's template, for the entity of its tsBaseEdit row).
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate) VALUES
+  ('BaseCustomers', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.ForeignAddress', 'base/addresses/tablecustomers.xml'),
+  ('BaseCustomers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Addresses', 'dorrador.BusinessTasks.Base.Updates.Addresses.CustomersMain', 'base/addresses/tablecustomers.xml'),
+  ('BaseCustomers', 0, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.ChangeLog', 'base/addresses/tablecustomers.xml')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('ImpersonalAccounts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImpersonalAccountsUpdate', 'accounting/impersonalaccounts/table.xml', 'tdImpersonalAccounts', 'AccountID', 1, 1),
+  ('ImpersonalAccounts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'accounting/impersonalaccounts/table.xml', 'tdImpersonalAccounts', 'AccountID', 1, 1),
+  ('ImpersonalAccounts', 0, 3, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImpersonalAccountsUpdate2', 'accounting/impersonalaccounts/table.xml', 'tdImpersonalAccounts', 'AccountID', 1, 1),
+  ('DataViewTables', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'system/dataviews/table.xml', 'tsDataViewTables', 'DataViewName', 0, 0),
+  ('DataViewTables', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.DataViewTables', 'system/dataviews/table.xml', 'tsDataViewTables', 'DataViewName', 0, 0),
+  ('Dimensions', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'stock/dimensions/table.xml', 'tdDimensions', 'DimensionID', 1, 1),
+  ('Dimensions', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Dimensions', 'stock/dimensions/table.xml', 'tdDimensions', 'DimensionID', 1, 1),
+  ('KnowledgeBase', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/knowledgebase/table.xml', 'tdKnowledgeBase', 'KnowledgeBaseID', 1, 1),
+  ('KnowledgeBase', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.KnowledgeBaseEntry', 'crm/knowledgebase/table.xml', 'tdKnowledgeBase', 'KnowledgeBaseID', 1, 1),
+  ('MailFolders', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'mail/folders/table.xml', 'tdMailFolders', 'MailFolderID', 1, 1),
+  ('MailFolders', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.MailFolder', 'mail/folders/table.xml', 'tdMailFolders', 'MailFolderID', 1, 1),
+  ('OrderTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/ordertexts/table.xml', 'tdOrderTexts', 'TextID', 1, 1),
+  ('OrderTexts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.OrderTexts', 'sales/ordertexts/table.xml', 'tdOrderTexts', 'TextID', 1, 1),
+  ('SCProductProfiles', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'shopconnector/productprofiles/table.xml', 'tdSCProductProfiles', 'ProductProfileID', 1, 1),
+  ('SCProductProfiles', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SCProductProfiles', 'shopconnector/productprofiles/table.xml', 'tdSCProductProfiles', 'ProductProfileID', 1, 1),
+  ('WPProductCatalogs', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'webportal/productcatalogs/table.xml', 'tdProductCatalogs', 'CatalogID', 1, 1),
+  ('WPProductCatalogs', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WPProductCatalogs', 'webportal/productcatalogs/table.xml', 'tdProductCatalogs', 'CatalogID', 1, 1),
+  ('WPTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'webportal/texts/table.xml', 'tdWPTexts', 'TextID', 1, 1),
+  ('WPTexts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WPTexts', 'webportal/texts/table.xml', 'tdWPTexts', 'TextID', 1, 1),
+  ('Warehouses', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'stock/warehouses/table.xml', 'tdWarehouses', 'WarehouseID', 1, 1),
+  ('Warehouses', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Warehouses', 'stock/warehouses/table.xml', 'tdWarehouses', 'WarehouseID', 1, 1),
+  ('UserLanguages', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/userlanguages/table.xml', 'tdUserLanguages', 'LanguageID', 0, 0),
+  ('UserLanguages', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.UserLanguage', 'base/userlanguages/table.xml', 'tdUserLanguages', 'LanguageID', 0, 0),
+  ('Divisions', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/divisions/table.xml', 'tdDivisions', 'DivisionID', 1, 0),
+  ('Divisions', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.Divisions', 'base/divisions/table.xml', 'tdDivisions', 'DivisionID', 1, 0),
+  ('MailTemplates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/mailtemplates/table.xml', 'tdMailTemplates', 'MailTemplateID', 1, 1),
+  ('MailTemplates', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.MailTemplates', 'crm/mailtemplates/table.xml', 'tdMailTemplates', 'MailTemplateID', 1, 1),
+  ('DeliveryExports', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/deliveryexports/table.xml', 'tdDeliveryExports', 'FormatName', 0, 0),
+  ('DeliveryExports', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DeliveryExports', 'sales/deliveryexports/table.xml', 'tdDeliveryExports', 'FormatName', 0, 0),
+  ('DiscountLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/discountlists/table.xml', 'tdDiscountLists', 'DiscountListID', 1, 1),
+  ('DiscountLists', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DiscountLists', 'sales/discountlists/table.xml', 'tdDiscountLists', 'DiscountListID', 1, 1),
+  ('PriceLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/pricelists/table.xml', 'tdPriceLists', 'PriceListID', 1, 1),
+  ('PriceLists', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceLists', 'sales/pricelists/table.xml', 'tdPriceLists', 'PriceListID', 1, 1),
+  ('DiscountMatrixMain', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/discountmatrix/table.xml', 'tdDiscountMatrixMain', 'MainMatrixID', 1, 1),
+  ('DiscountMatrixMain', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.DiscountMatrixMain', 'sales/discountmatrix/table.xml', 'tdDiscountMatrixMain', 'MainMatrixID', 1, 1),
+  ('PriceGroupsCustomers', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/pricegroupscustomers/table.xml', 'tdPriceGroupsCustomers', 'PriceGroupName', 0, 0),
+  ('PriceGroupsCustomers', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceGroupsCustomers', 'sales/pricegroupscustomers/table.xml', 'tdPriceGroupsCustomers', 'PriceGroupName', 0, 0),
+  ('PriceGroupsProducts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/pricegroupsproducts/table.xml', 'tdPriceGroupsProducts', 'PriceGroupName', 0, 0),
+  ('PriceGroupsProducts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PriceGroupsProducts', 'sales/pricegroupsproducts/table.xml', 'tdPriceGroupsProducts', 'PriceGroupName', 0, 0),
+  ('ProductGroups', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.ProductGroups', 'base/productgroups/table.xml', 'tdProductGroups', 'ProductGroupName', 0, 0)
+ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 077 FrontendSystem.AspTools, 078 FrontendApp.AspUserCombo: the list views' saved settings,
@@ -979,8 +1214,37 @@ INSERT INTO tsUserGroupMembers (UserGroup, MemberName, MemberType) VALUES ('WO00
 INSERT INTO tsDatabaseUsers (UserInitials, UserName) VALUES ('ADM', 'Administrator'), ('EMP', 'Employee') ON CONFLICT DO NOTHING;
 INSERT INTO tsDataCombo (DataComboName, SourceQuery) VALUES
   ('AspToolsUsers', 'SELECT UserInitials, UserName FROM tsUsers WHERE UserInitials IN (''ADM'',''EMP'') ORDER BY UserName') ON CONFLICT DO NOTHING;
+-- T-SQL's sp_tables, which 078's SQLTables combo runs: the database's tables and views, each name
+-- as schema.sql declares it (tsDeclaredNames, written by db/setup.sh).
+CREATE FUNCTION sp_tables() RETURNS TABLE (TABLE_QUALIFIER text, TABLE_OWNER text, TABLE_NAME text, TABLE_TYPE text, REMARKS text)
+LANGUAGE plpgsql STABLE AS $$
+BEGIN
+  RETURN QUERY SELECT current_database()::text, t.table_schema::text,
+    COALESCE((SELECT d.Name::text FROM tsDeclaredNames d WHERE lower(d.Name) = t.table_name), t.table_name::text),
+    CASE WHEN t.table_type = 'VIEW' THEN 'VIEW' ELSE 'TABLE' END, NULL::text
+  FROM information_schema.tables t WHERE t.table_schema = current_schema() ORDER BY 3;
+END $$;
 INSERT INTO tsUserCombo (UserComboName, BusinessComponent, BusinessTaskFullName) VALUES
-  ('UserAndGroups', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.UserAndGroups')
+  ('UserAndGroups', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.UserAndGroups'),
+  ('UserAndGroupsActive', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.UserAndGroupsActive'),
+  ('BaseData', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.BaseData'),
+  ('BatchOwners', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.BatchOwners'),
+  ('CMSTemplateSiteGroups', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.CMSTemplateSiteGroups'),
+  ('CMSTemplates', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.CMSTemplates'),
+  ('ComponentVersions', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ComponentVersions'),
+  ('EMailCurrentUser', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.EMailCurrentUser'),
+  ('SQLTableFields', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.SQLTableFields'),
+  ('SQLTables', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.SQLTables'),
+  ('SystemFonts', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.SystemFonts'),
+  ('TaskPermissions', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.TaskPermissions'),
+  ('ebayCountries', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebayCountries'),
+  ('ebayCurrencies', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebayCurrencies'),
+  ('ebayDisputeActivities', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebayDisputeActivities'),
+  ('ebayDisputeExplanations', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebayDisputeExplanations'),
+  ('ebayDisputeReasons', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebayDisputeReasons'),
+  ('ebaySecondChanceDurations', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebaySecondChanceDurations'),
+  ('ebayShippingCarrier', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebayShippingCarrier'),
+  ('ebaySites', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral', 'dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral.ebaySites')
   ON CONFLICT DO NOTHING;
 -- The mail senders that the employee may choose: his own address and that of his employee
 -- record (078 EMailCurrentUser).
@@ -1006,6 +1270,8 @@ ALTER TABLE tdMailContents ADD COLUMN IF NOT EXISTS MailID integer NOT NULL DEFA
   ADD COLUMN IF NOT EXISTS ContentTypeName varchar(255), ADD COLUMN IF NOT EXISTS ContentDisposition varchar(50),
   ADD COLUMN IF NOT EXISTS ContentDispositionFileName varchar(255), ADD COLUMN IF NOT EXISTS ContentBody text, ADD COLUMN IF NOT EXISTS ContentBinary text,
   ADD COLUMN IF NOT EXISTS DocID integer NOT NULL DEFAULT 0;
+-- A user's mail folder tree: each folder's path of folder IDs per owner (EWS folders are found by it).
+CREATE TABLE IF NOT EXISTS tdMailFolderTrees (MailFolderID integer, Owner varchar(50), FolderTree varchar(255));
 CREATE TABLE IF NOT EXISTS tsMailFolderTypes (MailFolderTypeName varchar(50) PRIMARY KEY, BusinessTask varchar(255), BusinessTaskFullName varchar(255),
   Income smallint NOT NULL DEFAULT 0, Outgoing smallint NOT NULL DEFAULT 0, Deleted smallint NOT NULL DEFAULT 0, Draft smallint NOT NULL DEFAULT 0,
   Spam smallint NOT NULL DEFAULT 0);
@@ -1025,6 +1291,7 @@ CREATE TABLE IF NOT EXISTS tdMailRuleConditions (MailRuleID integer, MailConditi
 CREATE TABLE IF NOT EXISTS tdMailRuleConditionProperties (MailRuleID integer, MailConditionName varchar(100), ConditionName varchar(100), ConditionProp varchar(1000));
 CREATE TABLE IF NOT EXISTS tdMailRuleActions (MailRuleID integer, MailActionName varchar(100), UseAction smallint NOT NULL DEFAULT -1);
 CREATE TABLE IF NOT EXISTS tdMailRuleActionProperties (MailRuleID integer, MailActionName varchar(100), ActionName varchar(100), ActionProp varchar(1000));
+CREATE TABLE IF NOT EXISTS tdMailRuleAutoAnswerLog (MailRuleID integer, SendDate timestamp, EMail varchar(1000));
 CREATE TABLE IF NOT EXISTS tsMailRuleConditions (MailRuleConditionName varchar(100) PRIMARY KEY, BusinessTask varchar(255), BusinessTaskFullName varchar(255));
 CREATE TABLE IF NOT EXISTS tsMailRuleActions (MailRuleActionName varchar(100) PRIMARY KEY, BusinessTask varchar(255), BusinessTaskFullName varchar(255));
 INSERT INTO tsMailRuleConditions VALUES
@@ -1291,9 +1558,9 @@ CREATE TABLE IF NOT EXISTS tdLeads (LeadID integer PRIMARY KEY, AddressID intege
   RepresentativeID integer, TransferDate timestamp, MemoText text);
 CREATE TABLE IF NOT EXISTS tdLeadSources (SourceID integer PRIMARY KEY, SourceDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdLeadStates (StateID integer PRIMARY KEY, StateDesc varchar(100));
-CREATE TABLE IF NOT EXISTS tdCompetitors (CompetitorID integer PRIMARY KEY, AddressID integer);
+CREATE TABLE IF NOT EXISTS tdCompetitors (CompetitorID integer PRIMARY KEY, AddressID integer, CompetitorNumber varchar(50));
 CREATE TABLE IF NOT EXISTS tdLeadCompetitors (LeadID integer, CompetitorID integer);
-CREATE TABLE IF NOT EXISTS tdRepresentatives (RepresentativeID integer PRIMARY KEY, AddressID integer);
+CREATE TABLE IF NOT EXISTS tdRepresentatives (RepresentativeID integer PRIMARY KEY, AddressID integer, InActive smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPartners (PartnerID integer PRIMARY KEY, AddressID integer);
 CREATE TABLE IF NOT EXISTS tdLeadTransfers (LeadID integer, PartnerID integer, TransferDate timestamp, TransferState integer);
 CREATE TABLE IF NOT EXISTS tdSalesOpportunities (OpportunityID integer PRIMARY KEY, OpportunityDesc varchar(255));
@@ -1309,10 +1576,34 @@ INSERT INTO tdLeads (LeadID, AddressID, LeadNumber, FirstContactDate, LeadDesc, 
 INSERT INTO tdLeadTransfers VALUES (1, 1, '2026-03-05', 1);
 
 -- ---------------------------------------------------------------------------------------------
+-- 060 FrontendSystem.AspDialog: the custom parts merged into a dialog template (by its path, in
+-- DialogIndex order; ActionType 1 a file, 2 the XML itself)
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE tsXmlDialogs (DialogPath varchar(255), DialogIndex integer NOT NULL DEFAULT 0, ActionType integer NOT NULL DEFAULT 0,
+  ActionSource text, ReplaceDialog smallint NOT NULL DEFAULT 0, TopPosition smallint NOT NULL DEFAULT 0, PartnerID varchar(50),
+  ModuleID varchar(50), Edition varchar(255), PRIMARY KEY (DialogPath, DialogIndex));
+
+-- ---------------------------------------------------------------------------------------------
 -- 062 FrontendApp.AspHelpTools: the help topics tree that HelpTools maintains
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdHelpTopics (TopicID integer PRIMARY KEY, TopicName varchar(255), ParentTopic integer, TopicIndex integer NOT NULL DEFAULT 0,
   InActive smallint NOT NULL DEFAULT 0, CreationDate timestamp, CreationUser varchar(50));
+ALTER TABLE tdHelpTopics ADD COLUMN IF NOT EXISTS Edition varchar(255), ADD COLUMN IF NOT EXISTS NotEdition varchar(255);
+-- Each topic's texts per language with their versions, its description per language, documents,
+-- dialog windows and reading log, and the languages a help text may fall back to.
+CREATE TABLE tdHelpTexts (TextID integer PRIMARY KEY, TopicID integer, LanguageID varchar(10), TextName varchar(255),
+  ShowIndex integer NOT NULL DEFAULT 0, CurrentVersion integer NOT NULL DEFAULT 0, Edition varchar(255), NotEdition varchar(255),
+  InActive smallint NOT NULL DEFAULT 0);
+CREATE TABLE tdHelpTextVersions (VersionID integer PRIMARY KEY, TextID integer, TextContent text, CreationDate timestamp,
+  CreationUser varchar(50), ReleaseDate timestamp, ReleaseUser varchar(50), UnReleaseDate timestamp, UnReleaseUser varchar(50));
+CREATE TABLE tdHelpTopicDesc (TopicID integer, LanguageID varchar(10), TopicDesc varchar(255), DirectCallName varchar(255),
+  Keywords text, CompleteTree text, CreationDate timestamp, CreationUser varchar(50), ChangeDate timestamp, ChangeUser varchar(50),
+  PRIMARY KEY (TopicID, LanguageID));
+CREATE TABLE tdHelpTopicDocuments (TopicDocID integer PRIMARY KEY, TopicID integer, DocumentID integer, LanguageID varchar(10),
+  DocumentName varchar(255));
+CREATE TABLE tdHelpTopicLog (LogID integer PRIMARY KEY, TopicID integer, LogDate timestamp);
+CREATE TABLE tdHelpTopicWindows (WindowName varchar(255), TopicID integer, PRIMARY KEY (WindowName, TopicID));
+CREATE TABLE tdHelpAlternativeLanguages (LanguageID varchar(10), AlternativeLanguageID varchar(10), PRIMARY KEY (LanguageID, AlternativeLanguageID));
 
 -- ---------------------------------------------------------------------------------------------
 -- 076 FrontendApp.AspTabletTools: the tablet home lines' handler (publisher Tablet, event
@@ -1360,13 +1651,46 @@ CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceL
 CREATE TABLE IF NOT EXISTS tdDiscountLists (DiscountListID integer PRIMARY KEY, DiscountListDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY, ConditionDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
+-- 101 (issue 27): a price or discount list's type (0 normal, else an action list), the list it
+-- is based on and its action list; discount matrices likewise; the price and discount matrices of
+-- product and customer price groups; delivery export formats and their columns; the orders a
+-- contract creates (copied with a copied contract).
+ALTER TABLE tdPriceLists ADD COLUMN IF NOT EXISTS PriceListType integer NOT NULL DEFAULT 0;
+ALTER TABLE tdDiscountLists ADD COLUMN IF NOT EXISTS DiscountListType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BaseDiscountList integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ActionDiscountList integer;
+ALTER TABLE tdCustomerGroups ADD COLUMN IF NOT EXISTS PriceListID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DiscountListID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdDiscountMatrixMain (MainMatrixID integer PRIMARY KEY, MatrixDesc varchar(100), DiscountMatrixType integer NOT NULL DEFAULT 0,
+  BaseDiscountMatrix integer NOT NULL DEFAULT 0, ActionDiscountMatrix integer);
+CREATE TABLE IF NOT EXISTS tdPriceGroupsProducts (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdPriceMatrix (MatrixID integer PRIMARY KEY, PriceGroupProduct varchar(50), PriceGroupCustomer varchar(50),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDiscountMatrix (MatrixID integer PRIMARY KEY, PriceGroupProduct varchar(50), PriceGroupCustomer varchar(50),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0, MainMatrixID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDeliveryExports (FormatName varchar(100) PRIMARY KEY, FormatDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdDeliveryExportColumns (FormatName varchar(100), PosIndex integer NOT NULL DEFAULT 0, ColName varchar(100));
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractOrders (ContractOrderID integer PRIMARY KEY, ContractID integer, OrderType integer NOT NULL DEFAULT 0,
+  PrintQuantity integer NOT NULL DEFAULT 0, ContractTermID integer NOT NULL DEFAULT 0, BatchPrint smallint NOT NULL DEFAULT 0, DueDateFirst smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCollectiveInvoiceTypes (InvoiceName varchar(50) PRIMARY KEY, InvoiceDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdBankData (BankDataID integer PRIMARY KEY, CustomerID integer, BankIBAN varchar(34), BankBIC varchar(11),
-  SEPAMandat varchar(50), SEPADate timestamp);
+  SEPAMandat varchar(50), SEPADate timestamp, BankAccountOwner varchar(100), SEPASequenceType integer NOT NULL DEFAULT 0,
+  SEPAAdviceType integer, ChangeDate timestamp, CreationDate timestamp);
 CREATE TABLE IF NOT EXISTS tdAttributes (AttributeName varchar(100) PRIMARY KEY, AttributeDesc varchar(255), AttributeType integer NOT NULL DEFAULT 0,
   FieldEntity integer NOT NULL DEFAULT 0, FieldEntityDescType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdAttributeTargets (AttributeName varchar(100), AttributeEntity integer);
 CREATE TABLE IF NOT EXISTS tdAttributeValues (EntityID integer, RecordID integer, PRIMARY KEY (EntityID, RecordID));
+-- 088 BusinessTasks.Base.Attributes: the list values of an attribute, its delete lock, the values
+-- of the older layout that the workplace start (UpdateAttributes, once: general property
+-- UpdateAttributes 2 marks it done) moves into tdAttributeValues; an attribute's delete
+-- (DeleteAttribute, before the EntityDelete of Attributes) drops its column.
+CREATE TABLE IF NOT EXISTS tdAttributesLists (AttributeName varchar(100), ListValue varchar(255));
+ALTER TABLE tdAttributes ADD COLUMN IF NOT EXISTS DeleteLock smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdAttributeValuesOld (EntityID integer, RecordID integer, AttributeName varchar(100), AttributeValue varchar(255),
+  UpdateState integer NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('Workplace', 'WorkplaceStart', 1, 88, 3, 'dorrador.BusinessTasks.Base.Attributes', 'dorrador.BusinessTasks.Base.Attributes.UpdateAttributes'),
+  ('EntityDelete', 'Attributes', 1, 1, 3, 'dorrador.BusinessTasks.Base.Attributes', 'dorrador.BusinessTasks.Base.Attributes.DeleteAttribute');
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType) VALUES ('Attributes', 8800, 'tdAttributes', 'AttributeName', 0)
+ON CONFLICT (EntityName) DO NOTHING;
 CREATE TABLE IF NOT EXISTS tsReportingSettings (SettingID integer PRIMARY KEY, ReportingSettingName varchar(255), UserName varchar(50));
 CREATE TABLE IF NOT EXISTS tsReportingSettingCols (SettingID integer, ColDesc varchar(255), ShowCol smallint NOT NULL DEFAULT 0);
 INSERT INTO tdCustomerGroups VALUES ('Handel', '01'), ('Fachhandel', '0101'), ('Industrie', '02') ON CONFLICT DO NOTHING;
@@ -1414,10 +1738,8 @@ ALTER TABLE tdOpenItemsDebtSub ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD 
   ADD COLUMN IF NOT EXISTS SumInvoicedCashDiscountable numeric(19,4) NOT NULL DEFAULT 0;
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS PaymentBehavior varchar(10);
 CREATE TABLE IF NOT EXISTS tdReminderLevels (LevelID integer PRIMARY KEY, LevelNumber integer, ReminderCondition integer);
-CREATE TABLE IF NOT EXISTS tdDebitAdviceBatchPos (PosID integer PRIMARY KEY);
 ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD COLUMN IF NOT EXISTS ProcessFlag integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS OpenItemChanged smallint NOT NULL DEFAULT 0;
-CREATE TABLE IF NOT EXISTS tdPaymentDebtBatchPos (PosID integer PRIMARY KEY);
 ALTER TABLE tdPaymentDebtBatchPos ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD COLUMN IF NOT EXISTS OpenItemChanged smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdTransferAccounting (TransferID integer PRIMARY KEY, ItemType integer, ItemID integer, TransferStatus smallint NOT NULL DEFAULT 0,
   DivisionNr integer, BookingDate timestamp, ExternalID varchar(255), UserName varchar(50), CreationDate timestamp);
@@ -1500,9 +1822,35 @@ INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, StockWithDrawalProce
 -- show the validity of each variant.
 ALTER TABLE tdDimensionValues ADD COLUMN IF NOT EXISTS IsExpired smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD COLUMN IF NOT EXISTS ValidTo timestamp;
+-- 100 (issue 27): the EAN numbers that a product's and a variant's save keep unique (CheckEAN).
+ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS EANNumber varchar(50);
+CREATE TABLE IF NOT EXISTS tdProductUnitVariants (VariantID integer, ProductID integer, Unit varchar(50), UnitEANNumber varchar(50));
+-- 097 (issue 27): a dimension value's picture (copied with a copied dimension), the document texts
+-- with their languages (OrderTexts), the knowledge base entries (question and reply memo), the
+-- customers and products of the web shop (pages of the customer and product dialogs).
+ALTER TABLE tdDimensionValues ADD COLUMN IF NOT EXISTS DocumentID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdOrderTexts (TextID integer PRIMARY KEY, TextDesc varchar(255), DivisionNr integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdOrderTextLanguages (TextID integer, Language varchar(10), TextContent text);
+CREATE TABLE IF NOT EXISTS tdKnowledgeBase (KnowledgeBaseID integer PRIMARY KEY, EntryDesc varchar(255), EntryQuestion text, EntryReply text);
+CREATE TABLE IF NOT EXISTS tdWebShopCustomers (CustomerID integer, WebShopID integer, WebShopEMail varchar(255), PRIMARY KEY (CustomerID, WebShopID));
+ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS LastSearchCache text;
+CREATE TABLE IF NOT EXISTS tdWebShopProductDesc (ProductID integer, Language varchar(10), WebDescription text);
+ALTER TABLE tdWebShopProductDocuments ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS PosID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Master integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Detail integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ShopImage integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ebay integer NOT NULL DEFAULT 0;
 -- 074 FrontendApp.ASPStockInfo: a product's own warehouse and the stock flag of its type.
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Warehouse integer NOT NULL DEFAULT 0;
 INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock) VALUES (0, 'Lagerartikel', -1);
+-- 074: the levels of a warehouse structure (DimensionID 1..10: name and short name of a level).
+ALTER TABLE tdWarehouseTypes ADD COLUMN IF NOT EXISTS MovementExclusion varchar(255);
+CREATE TABLE IF NOT EXISTS tdWarehouseDimensions (WarehouseID integer, DimensionID integer, DimensionDesc varchar(100), DimensionShortDesc varchar(50),
+  PRIMARY KEY (WarehouseID, DimensionID));
+-- 151: a warehouse is deleted with its locations below it after its EntityDelete (DeleteWarehouse),
+-- refused while a product, division, supplier, customer, stock, journal or open inventory names it.
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS DefaultWarehouse integer NOT NULL DEFAULT 0;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('EntityDelete', 'Warehouses', 2, 1, 3, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Stock.StockMain.DeleteWarehouse'),
+  ('EntityDelete', 'MainWarehouses', 2, 1, 3, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Stock.StockMain.DeleteWarehouse');
 -- 155: the days of journal a valuation averages over (0: all), and the recalculation of the
 -- products' valuations, a server process.
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Stock_ValuationDays', '0');
@@ -1516,6 +1864,31 @@ CREATE TABLE IF NOT EXISTS tdOpenItemsCredSub (OpenItemSubID integer PRIMARY KEY
 ALTER TABLE tdOpenItemsCredSub ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD COLUMN IF NOT EXISTS CurrUnitExternal varchar(10),
   ADD COLUMN IF NOT EXISTS BookingDate timestamp, ADD COLUMN IF NOT EXISTS CashDiscount numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CashDiscountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountExternal numeric(19,4) NOT NULL DEFAULT 0;
+-- 112: the supplier open item as OICredAccounting writes and reads it (a booking's item and its
+-- invoice and payment rows), the same form as the customer's.
+ALTER TABLE tdOpenItemsCredMain ADD COLUMN IF NOT EXISTS BookingID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingSource integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Period integer, ADD COLUMN IF NOT EXISTS InitialDate timestamp, ADD COLUMN IF NOT EXISTS AddressID integer,
+  ADD COLUMN IF NOT EXISTS DocumentNr varchar(50), ADD COLUMN IF NOT EXISTS PaymentCondition integer, ADD COLUMN IF NOT EXISTS PaymentTarget integer,
+  ADD COLUMN IF NOT EXISTS CashDiscountDuration1 integer, ADD COLUMN IF NOT EXISTS CashDiscountDuration2 integer, ADD COLUMN IF NOT EXISTS RepresentativeID integer,
+  ADD COLUMN IF NOT EXISTS SumInvoicedInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPayedInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TaxKey integer, ADD COLUMN IF NOT EXISTS VATNotDue integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS OPBankDataID integer,
+  ADD COLUMN IF NOT EXISTS ReferenceText varchar(100), ADD COLUMN IF NOT EXISTS InitialPurchaseOrderID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdOpenItemsCredSub ADD COLUMN IF NOT EXISTS BookingID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingSource integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DocumentNr varchar(50), ADD COLUMN IF NOT EXISTS DocumentDate timestamp,
+  ADD COLUMN IF NOT EXISTS Invoiced numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS InvoicedInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS InvoicedExternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Payed numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PayedInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PayedExternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS AccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS HasSumCashDiscountable integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumInvoicedCashDiscountable numeric(19,4) NOT NULL DEFAULT 0;
+-- 112's server processes: the clean-up of the items a user marked (tsTempGeneral, TempType
+-- OpenItemClean + sParams "Debt"/"Cred", Value1 the difference to settle, ID1 a difference
+-- invoice) and the taxes of customer payments (sParams "DateFrom;DateTo").
+ALTER TABLE tsTempGeneral ADD COLUMN IF NOT EXISTS ID1 integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Value1 numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdOpenItemsDebtPaymentTax (PaymentID integer PRIMARY KEY, OpenItemSubID integer, TaxKey integer,
+  PaymentAmount numeric(19,4) NOT NULL DEFAULT 0, TaxAmount numeric(19,4) NOT NULL DEFAULT 0);
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CleanOpenItemsProcess', 'dorrador.BusinessTasks.OpenItems.Accounting', 'dorrador.BusinessTasks.OpenItems.Accounting.CleanOpenItemsProcess', 50),
+  ('PaymentTaxesProcess', 'dorrador.BusinessTasks.OpenItems.Accounting', 'dorrador.BusinessTasks.OpenItems.Accounting.PaymentTaxesProcess', 50);
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
 VALUES ('Workplace', 'WorkplaceStart', 1, 112, 3, 'dorrador.BusinessTasks.OpenItems.Accounting', 'dorrador.BusinessTasks.OpenItems.Accounting.UpdateOpenItems');
 
@@ -1622,6 +1995,74 @@ ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS SessionID integer, ADD 
   ADD COLUMN IF NOT EXISTS DocumentNumber varchar(50);
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostAccounting smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS DefaultCostCenterID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DefaultCostObjectiveID integer NOT NULL DEFAULT 0;
+-- 058 periodic bookings: the templates (IntervalType 0 monthly, 1 every two months, 2 quarterly, 3 half-yearly,
+-- 4 yearly, from StartPeriod to EndPeriod), their splits and cost allocations (SessionPosID: the template's
+-- PosID), and the journal of the positions made from them, one per template and period.
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingPos (PosID integer PRIMARY KEY, PeriodicBookingDesc varchar(50), PeriodicBookingGroup varchar(50),
+  DivisionNr integer, UserName varchar(50), InActive smallint NOT NULL DEFAULT 0, StartPeriod integer, EndPeriod integer,
+  IntervalType integer NOT NULL DEFAULT 0, DocumentNumber varchar(50), TemplateID integer NOT NULL DEFAULT 0,
+  DebitAccountType integer NOT NULL DEFAULT 0, DebitAccount integer NOT NULL DEFAULT 0, CreditAccountType integer NOT NULL DEFAULT 0,
+  CreditAccount integer NOT NULL DEFAULT 0, BookingAmount numeric(19,4) NOT NULL DEFAULT 0, BookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  BookingDirection integer NOT NULL DEFAULT 0, BookingDate timestamp, CurrUnit varchar(10), BookingText varchar(255), BookingMemo text,
+  TaxType integer NOT NULL DEFAULT 0, TaxDirection integer NOT NULL DEFAULT 0, TaxKey integer, TaxAmount numeric(19,4) NOT NULL DEFAULT 0,
+  OpenItemType integer NOT NULL DEFAULT 0, OpenItemNumber varchar(50), PaymentCondition integer NOT NULL DEFAULT 0,
+  BookingSplitNet integer NOT NULL DEFAULT 0, BalanceCarry integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosSplit (SplitPosID integer PRIMARY KEY, SessionPosID integer, AccountType integer, Account integer,
+  BookingAmount numeric(19,4) NOT NULL DEFAULT 0, BookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, BookingText varchar(255),
+  TaxKey integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosCostAcc (PosID integer PRIMARY KEY, SessionPosID integer, CostCenterID integer NOT NULL DEFAULT 0,
+  CostObjectiveID integer NOT NULL DEFAULT 0, ProjectID integer NOT NULL DEFAULT 0, Amount numeric(19,4) NOT NULL DEFAULT 0, Percentage numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingJournal (PosID integer, SessionPosID integer, Period integer, PosIndex integer, PRIMARY KEY (PosID, Period));
+-- 058 GDPdU export: the tables of an export group (period, division and filter columns), their columns,
+-- the relations between columns, and the archives made (the zip in ExportFile).
+CREATE TABLE IF NOT EXISTS tdGDPdUExportTable (GDPdUExportTableID integer PRIMARY KEY, GDPdUExportGroupID integer, Enabled smallint NOT NULL DEFAULT 1,
+  ExportName varchar(100), ExportDesc varchar(255), DBTableName varchar(100), DBTableIndexColumn varchar(100), ExportFileName varchar(100),
+  PeriodColumn varchar(100), DivisionColumn varchar(100), SQLFilter text);
+CREATE TABLE IF NOT EXISTS tdGDPdUExportColumn (GDPdUExportColumnID integer PRIMARY KEY, GDPdUExportTableID integer, Enabled smallint NOT NULL DEFAULT 1,
+  Name varchar(100), NameExport varchar(100), Description varchar(255));
+CREATE TABLE IF NOT EXISTS tdGDPdUExportTableRelation (GDPdUExportColumnID_From integer, GDPdUExportColumnID_To integer,
+  PRIMARY KEY (GDPdUExportColumnID_From, GDPdUExportColumnID_To));
+CREATE TABLE IF NOT EXISTS tdGDPdUExport (GDPdUExportID integer PRIMARY KEY, Name varchar(100), Version varchar(50), DivisionNr integer,
+  PeriodFrom varchar(20), PeriodTo varchar(20), ExportFileName varchar(255), ExportFileSize integer, ExportFile bytea, CreationUser varchar(50));
+-- 058 Elster: the VAT return lists (a month or a quarter of a year) with their amounts per return position, the
+-- positions' ELSTER field names, and the log of the authority's replies to a list.
+CREATE TABLE IF NOT EXISTS tdVATDeclarationPos (PosNr integer PRIMARY KEY, Elster varchar(20), ElsterDecimals integer NOT NULL DEFAULT 0,
+  IsTaxPos smallint NOT NULL DEFAULT 0, ElsterVSt smallint NOT NULL DEFAULT 0, OnlyInfo smallint NOT NULL DEFAULT 0, VATShowOnly smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdVATDeclarationList (ListID integer PRIMARY KEY, ListYear integer, ListMonth integer NOT NULL DEFAULT 0,
+  ListQuarter integer NOT NULL DEFAULT 0, ElsterLog text);
+CREATE TABLE IF NOT EXISTS tdVATDeclarationListPos (ListID integer, VATPosNr integer, Amount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ListID, VATPosNr));
+CREATE TABLE IF NOT EXISTS tdElsterLog (LogID integer PRIMARY KEY, VATListID integer, UserName varchar(50), LogDate timestamp, ErrorCode varchar(20),
+  ErrorCode2 varchar(20), Ticket varchar(100), LogText text, ErrorText text);
+-- 058: the cash book's transfer into a booking session and its undo, the adjustment bookings, as
+-- server processes.
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CashBookTransfer', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookTransfer', 50),
+  ('CashBookTransferUndo', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookTransferUndo', 50),
+  ('AdjustmentBookingProcess', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.AdjustmentBookingProcess', 50);
+-- 058 periodic bookings: recurring entry templates of a division (IntervalType 0 monthly to 4
+-- yearly from StartPeriod, until EndPeriod), their splits and cost allocations, and the journal of
+-- what each period booked into the session (setting BookingJournalIDPeriodicBooking).
+-- 058 AccountTemplates: a chart of accounts (tsAccountTemplates, its balance definitions) with its
+-- accounts, booking accounts, default accounts per tax key and tax accounts, imported into the
+-- division's ledger accounts (tdImpersonalAccounts) and settings.
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS DirectPosting smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS VATDeclarationPos varchar(50),
+  ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsAccountTemplates (TemplateID integer PRIMARY KEY, TemplateDesc varchar(100), BalanceDefinition text,
+  ProfitLossDefinition text, ManagementReportDefinition text);
+CREATE TABLE IF NOT EXISTS tsAccountTemplateAccounts (TemplateID integer, AccountNumber varchar(20), AccountDesc varchar(100), DatevAccount varchar(20),
+  DatevAutomatic smallint NOT NULL DEFAULT 0, AccountType integer NOT NULL DEFAULT 0, TaxCode integer, DirectPosting smallint NOT NULL DEFAULT 0,
+  VATDeclarationPos varchar(50), CurrUnit varchar(10));
+CREATE TABLE IF NOT EXISTS tsAccountTemplateBookingAccounts (TemplateID integer, AccountName varchar(50), AccountNumber varchar(20));
+CREATE TABLE IF NOT EXISTS tsAccountTemplateDefaultAccounts (TemplateID integer, TaxKey integer NOT NULL DEFAULT 0, PurchaseRevenueAccount varchar(20),
+  PurchaseVATAccount varchar(20), SalesRevenueAccount varchar(20), SalesCashDiscountAccount varchar(20), SalesVATAccount varchar(20),
+  PurchaseOICompleteAccount varchar(20), SalesVATAccountNotDue varchar(20), SalesOICompleteAccount varchar(20), SalesReceivedPrePayments varchar(20));
+CREATE TABLE IF NOT EXISTS tsAccountTemplateTaxAccounts (TemplateID integer, TaxKey integer NOT NULL DEFAULT 0, SalesTax smallint NOT NULL DEFAULT 0,
+  ImpersonalAccount varchar(20), ClearingAccount varchar(20), TaxAccount varchar(20), CashDiscountAccount varchar(20), AccountTemplate varchar(100));
+CREATE TABLE IF NOT EXISTS tdBookingDefaultAccounts (AccID integer PRIMARY KEY, DivisionNr integer NOT NULL DEFAULT 0, TaxKey integer NOT NULL DEFAULT 0,
+  PurchaseRevenueAccount integer NOT NULL DEFAULT 0, PurchaseCashDiscountAccount integer NOT NULL DEFAULT 0, PurchaseVATAccount integer NOT NULL DEFAULT 0,
+  SalesRevenueAccount integer NOT NULL DEFAULT 0, SalesCashDiscountAccount integer NOT NULL DEFAULT 0, SalesVATAccount integer NOT NULL DEFAULT 0,
+  PurchaseOICompleteAccount integer NOT NULL DEFAULT 0, SalesVATAccountNotDue integer NOT NULL DEFAULT 0, SalesOICompleteAccount integer NOT NULL DEFAULT 0,
+  SalesReceivedPrePayments integer NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- Report lists, part 2 (issue 8): the report classes of 127-131, 133, 134, 136, 138, 139 by their
@@ -1848,8 +2289,53 @@ ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS ProcessFlag integer, ADD 
   ADD COLUMN IF NOT EXISTS CashDiscountAmountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SetCompleted integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CompletedAccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingText varchar(255),
   ADD COLUMN IF NOT EXISTS LinkPosID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS CashTransferAccountID integer NOT NULL DEFAULT 0;
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
-  ('CreatePaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreatePaymentProposal', 50);
+  ('CreatePaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreatePaymentProposal', 50),
+  ('CreatePaymentDebtProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreatePaymentDebtProposal', 50),
+  ('CreateDebitAdviceProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.CreateDebitAdviceProposal', 50),
+  ('PaymentProposalMailing', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.PaymentProposalMailing', 50),
+  ('DebitAdviceProposalMailing', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DebitAdviceProposalMailing', 50);
+-- 056's debit advice proposal (server process CreateDebitAdviceProposal): the batch, its positions
+-- (the customer's bank, amounts, the SEPA file's sum position), the collection types that allow
+-- a debit advice, the customer banks' mandates and sequence types; 057 SEPAAdvice writes the
+-- batch's SEPA direct-debit file (output type 2).
+ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS LinkPosID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CustomerBankID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS DebitAdviceDesc varchar(255),
+  ADD COLUMN IF NOT EXISTS BookingText varchar(255), ADD COLUMN IF NOT EXISTS ErrorText varchar(255),
+  ADD COLUMN IF NOT EXISTS DebitAdviceAmount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountAmount numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DebitAdviceAmountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SetCompleted integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CompletedAccountID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DebitAdvicePos integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPosID integer;
+ALTER TABLE tdCollectionTypes ADD COLUMN IF NOT EXISTS DebitAdviceAllowed smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdBankData ADD COLUMN IF NOT EXISTS BankCollection smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DebitAdviceAllowed smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SEPAAdviceType integer, ADD COLUMN IF NOT EXISTS SEPASequenceType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BankAccountOwner varchar(100),
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS ChangeDate timestamp;
+-- 056's payment of customer credits (server process CreatePaymentDebtProposal): its batch and the
+-- positions' columns; 057 SEPADebtPayment writes the batch's SEPA credit-transfer file.
+ALTER TABLE tdPaymentDebtBatchPos ADD COLUMN IF NOT EXISTS BatchID integer, ADD COLUMN IF NOT EXISTS ProcessFlag integer, ADD COLUMN IF NOT EXISTS ErrorText varchar(255),
+  ADD COLUMN IF NOT EXISTS PaymentAmount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountAmount numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PaymentAmountInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CashDiscountAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS SetCompleted integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CompletedAccountID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PaymentDesc varchar(255), ADD COLUMN IF NOT EXISTS CustomerBankID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BookingText varchar(255),
+  ADD COLUMN IF NOT EXISTS LinkPosID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPosID integer;
+-- 056's payment and debit advice mailings (sParams the BatchID) reach the contact marked for it.
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS UseForDebitAdvice smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdPaymentBatchPos ADD COLUMN IF NOT EXISTS MailID integer;
+ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS MailID integer;
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Communication1 varchar(100), ADD COLUMN IF NOT EXISTS Communication2 varchar(100),
+  ADD COLUMN IF NOT EXISTS Communication3 varchar(100), ADD COLUMN IF NOT EXISTS Communication4 varchar(100);
+CREATE TABLE IF NOT EXISTS tdPaymentDebtBaseData (BaseDataName varchar(100), DivisionNr integer, BaseDataValue varchar(255), PRIMARY KEY (BaseDataName, DivisionNr));
+-- 056's DTAUS file of a debit advice batch (output type 1) and the DTAUS and SEPA batch reports
+-- (sParams txtBatchID).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DebitAdviceProposal', 'ProcessProposalBatch', 1, 56, 4, 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSDA');
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('DTAUSReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'DTAUSReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSReport'),
+  ('DTAUSDAReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'DTAUSDAReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSDAReport'),
+  ('SEPAPaymentReport', 'dorrador.BusinessTasks.Accounting.PaymentSEPA', 'SEPAPaymentReport', 'dorrador.BusinessTasks.Accounting.PaymentSEPA.SEPAPaymentReport'),
+  ('SEPAPaymentReportDebt', 'dorrador.BusinessTasks.Accounting.PaymentSEPA', 'SEPAPaymentReportDebt', 'dorrador.BusinessTasks.Accounting.PaymentSEPA.SEPAPaymentReportDebt')
+  ON CONFLICT DO NOTHING;
 -- 081 jQuery elements: page 3 with a tab menu of its subpages (4 open to the group Partner only,
 -- 5 for all, 6 not in the menu). 084 shop elements: page 7 reorders a sales order into the cart
 -- and shows the cart's tax figures; the sales order (9601) with a goods and a coupon position.
@@ -1905,6 +2391,19 @@ CREATE OR REPLACE FUNCTION spwfStatSalesReorg(lStartPeriod integer) RETURNS void
 $$;
 INSERT INTO tdStatSalesDetail (StatID, SalesPeriod, CustomerID, CustomerGroup, Turnover) VALUES
   (1601, 2023012, 12211, 'Alt', 100), (1602, 2024001, 12211, 'Alt', 200), (1603, 2024002, 12211, 'Alt', 300) ON CONFLICT DO NOTHING;
+-- 016: purchase statistics details likewise; spwfStatPurchaseReorg rebuilds the supplier-group totals.
+CREATE TABLE IF NOT EXISTS tdStatPurchaseDetail (StatID integer PRIMARY KEY, PurchasePeriod integer, SupplierID integer NOT NULL DEFAULT 0,
+  ProductID integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0, SupplierGroup varchar(50), ProductGroup varchar(50),
+  RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatPurchaseSupplierGroups (SupplierGroup varchar(50), PurchasePeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierGroup varchar(50);
+CREATE OR REPLACE FUNCTION spwfStatPurchaseReorg(lStartPeriod integer) RETURNS void LANGUAGE sql AS $$
+  DELETE FROM tdStatPurchaseSupplierGroups WHERE PurchasePeriod >= lStartPeriod;
+  INSERT INTO tdStatPurchaseSupplierGroups (SupplierGroup, PurchasePeriod, DivisionNr, Turnover, Quantity)
+    SELECT SupplierGroup, PurchasePeriod, DivisionNr, SUM(Turnover), SUM(Quantity) FROM tdStatPurchaseDetail WHERE PurchasePeriod >= lStartPeriod
+    GROUP BY SupplierGroup, PurchasePeriod, DivisionNr;
+$$;
 -- 090: monthly sales budgets per customer and the sales statistics of the year before.
 CREATE TABLE IF NOT EXISTS tdBudgetSalesCustomers (CustomerID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
@@ -1953,7 +2452,7 @@ CREATE TABLE IF NOT EXISTS tdSmartReports (ReportID int PRIMARY KEY, ReportDesc 
 CREATE TABLE IF NOT EXISTS tdSmartReportSectionTypes (TypeID int PRIMARY KEY, TypeDesc varchar(100), FixSortIndex int DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSmartReportSections (SectionID int PRIMARY KEY, ReportID int, SectionDesc varchar(255),
   SectionHeight numeric(10,2), PosIndex int DEFAULT 0, SectionType int, ParentSectionID int DEFAULT 0, DataSource varchar(255),
-  DataSourceParams text, GroupColumn varchar(100), ColorRotation varchar(255), ColumnCount int DEFAULT 0, RowCountType int DEFAULT 0,
+  DataSourceParams text, GroupColumn varchar(100), GroupColumnDesc varchar(255), ColorRotation varchar(255), ColumnCount int DEFAULT 0, RowCountType int DEFAULT 0,
   MaxRowCount int DEFAULT 0, PageBreak int DEFAULT 0, PageBreakCondition int DEFAULT 0, PageBreakConditionInvert int DEFAULT 0,
   ShowConditionID int DEFAULT 0, Invert int DEFAULT 0, IsMainDataSource int DEFAULT 0, GUID varchar(50), ReferenceGUID varchar(50),
   FixSortColumn varchar(100), FixSortDirection int DEFAULT 0);
@@ -1992,6 +2491,28 @@ INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldL
 INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) VALUES
   (9201, 'Text', 'Leadliste'), (9202, 'DataField', 'Leadnummer'), (9203, 'BarCodeField', 'Leadnummer'), (9203, 'BarcodeType', '8'),
   (9204, 'AggregationType', '0');
+-- 098 the SmartReports dialog: the generic save of tdSmartReports (web/ie50/system/smartreports/
+-- table.xml), then SmartReportNew (a new report's owner and page settings; a copy's sections,
+-- texts and formats; the owner of a report changed by its owner or an admin); standard reports
+-- (tdStandardSmartReports) are not edited. A report is entity 6250 (owner column Owner); its
+-- delete is checked by SmartReportDelete.
+ALTER TABLE tdSmartReports ADD COLUMN IF NOT EXISTS Owner varchar(50), ADD COLUMN IF NOT EXISTS LabelPrintEntity varchar(100),
+  ADD COLUMN IF NOT EXISTS ReportGroup varchar(100), ADD COLUMN IF NOT EXISTS ShowInMenu integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS AllowWebportal integer NOT NULL DEFAULT 0;
+ALTER TABLE tdSmartReportPageSettings ADD COLUMN IF NOT EXISTS SettingID integer;
+ALTER TABLE tdSmartReportFields ADD COLUMN IF NOT EXISTS ReportID integer;
+ALTER TABLE tdSmartReportFormats ADD COLUMN IF NOT EXISTS FormatDesc varchar(255);
+CREATE TABLE IF NOT EXISTS tdSmartReportFieldTexts (FieldID integer, TextName varchar(100), LanguageID varchar(10), TextContent text);
+CREATE TABLE IF NOT EXISTS tdSmartReportFormatStyles (FormatID integer, StyleTag varchar(100), StyleContent text);
+CREATE TABLE IF NOT EXISTS tdStandardSmartReports (ReportID integer PRIMARY KEY);
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DBOwnerField)
+  VALUES ('SmartReports', 6250, 'tdSmartReports', 'ReportID', 1, 'Owner') ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('SmartReports', 'Berichte', 'SmartReports', -1);
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('SmartReports', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'system/smartreports/table.xml', 'tdSmartReports', 'ReportID', 1, 1),
+  ('SmartReports', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.SmartReportNew', NULL, NULL, NULL, 0, 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('EntityDelete', 'SmartReports', 2, 1, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.SmartReportDelete');
 
 -- ---------------------------------------------------------------------------------------------
 -- 116 PPS orders (positions as a tree over ParentPosID, states), work plans and their positions
@@ -2316,11 +2837,14 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderMainPos (MainPositionID integer PRIMARY K
   State1 numeric(19,4) NOT NULL DEFAULT 0, State2 numeric(19,4) NOT NULL DEFAULT 0, State3 numeric(19,4) NOT NULL DEFAULT 0,
   Completed1 smallint NOT NULL DEFAULT 0, Completed2 smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdOrderPosTexts (OrderPosID integer, TextType integer NOT NULL DEFAULT 0, TextContent text);
+-- 101: the position text catalog (PosTexts) and the sales states' transform lock.
+ALTER TABLE tdOrderPosTexts ADD COLUMN IF NOT EXISTS TextID integer, ADD COLUMN IF NOT EXISTS TextDesc varchar(255),
+  ADD COLUMN IF NOT EXISTS TextGroup varchar(100);
+ALTER TABLE tdSalesOrderStates ADD COLUMN IF NOT EXISTS TransformLock smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdSalesOrderPosVariants ADD COLUMN IF NOT EXISTS OrderID integer, ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0;
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS StockSessionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
   ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS ConsignmentWarehouse integer NOT NULL DEFAULT 0;
 -- The sales statistics that SalesStat books on a final save (StatID counted by the database).
-CREATE TABLE IF NOT EXISTS tdStatSalesDetail (StatID integer PRIMARY KEY);
 CREATE SEQUENCE IF NOT EXISTS tdStatSalesDetail_StatID;
 ALTER TABLE tdStatSalesDetail ALTER COLUMN StatID SET DEFAULT nextval('tdStatSalesDetail_StatID');
 ALTER TABLE tdStatSalesDetail ADD COLUMN IF NOT EXISTS OrderID integer, ADD COLUMN IF NOT EXISTS OrderPosID integer,
@@ -2347,7 +2871,10 @@ CREATE TABLE IF NOT EXISTS tdInventoryPos (PosID integer PRIMARY KEY, InventoryI
   PriceClose numeric(19,4) NOT NULL DEFAULT 0, PriceOpen numeric(19,4) NOT NULL DEFAULT 0, Locked smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdInventoryPosVariant (PosID integer, PosVariantID integer, VariantID integer NOT NULL DEFAULT 0, BalanceCount numeric(19,4),
   BalanceSystem numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdInventoryPosSerialNumbers (PosID integer, PosVariantID integer, IdentGroup integer, BalanceCount numeric(19,4));
+-- 149: the warehouse of an inventory (151's warehouse delete asks for an open one).
+ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS WarehouseID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdInventoryPosSerialNumbers (PosID integer, PosVariantID integer, IdentGroup integer, BalanceCount numeric(19,4),
+  BalanceSystem numeric(19,4));
 ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS Unit integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DeleteUnUsed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsClosed smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CloseUser varchar(50), ADD COLUMN IF NOT EXISTS CloseDate timestamp;
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS StockWithDrawalType integer NOT NULL DEFAULT 0;
@@ -2458,6 +2985,20 @@ INSERT INTO tdPurchaseProposalOrders (BatchID, OrderID, CreationDate, UserName, 
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdDevices (DeviceID integer PRIMARY KEY, SupplierID integer NOT NULL DEFAULT 0);
 INSERT INTO tdDevices (DeviceID, SupplierID) VALUES (93401, 0), (93402, 9661) ON CONFLICT DO NOTHING;
+-- 034: a device (one serial number of a device dimension) and the parts built into it; a saved
+-- serial number of such a dimension creates its device, a saved sales order gives its devices
+-- their customer, a new purchase order their supplier (the handlers' rows).
+ALTER TABLE tdDevices ADD COLUMN IF NOT EXISTS DeviceNumber varchar(100), ADD COLUMN IF NOT EXISTS ProductID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DimensionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
+ALTER TABLE tdDimensions ADD COLUMN IF NOT EXISTS IsDevice smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdDevicePartAssignments (AssignmentID integer PRIMARY KEY, DeviceID integer, ProductID integer, VariantID integer NOT NULL DEFAULT 0,
+  IdentGroup integer, Quantity numeric(19,4) NOT NULL DEFAULT 0, DateAdd timestamp, CreationUser varchar(50));
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('SerialNumber', 'Create', 2, 34, 4, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.SerialNumberCreate'),
+  ('SerialNumbers', 'Create', 1, 34, 4, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.SerialNumbersCreate'),
+  ('SalesOrder', 'Save', 2, 34, 4, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.SalesOrderSave'),
+  ('PurchaseOrder', 'Save', 2, 34, 4, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.PurchaseOrderSave');
 CREATE TABLE IF NOT EXISTS tdResources (ResourceID integer PRIMARY KEY);
 ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS TimeModelID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS EntityName varchar(50),
   ADD COLUMN IF NOT EXISTS EntityID integer NOT NULL DEFAULT 0;
@@ -2502,8 +3043,8 @@ CREATE TABLE IF NOT EXISTS tdReminderSourcesPosInterest (ReminderID integer, Ope
 ALTER TABLE tdReminderResults ADD COLUMN IF NOT EXISTS LevelID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ConditionID integer,
   ADD COLUMN IF NOT EXISTS Language varchar(10), ADD COLUMN IF NOT EXISTS State smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdReminderResultsPos (ReminderID integer, OpenItemID integer, OpenItemSubID integer, DueDate timestamp,
-  ReminderLevel integer NOT NULL DEFAULT 0, Invoiced numeric(19,4) NOT NULL DEFAULT 0, Payed numeric(19,4) NOT NULL DEFAULT 0, InterestDays integer,
-  Interest numeric(19,4), DocumentDate timestamp, DocumentNr varchar(50), OpenItemNr varchar(50));
+  ReminderLevel integer NOT NULL DEFAULT 0, Invoiced numeric(19,4) NOT NULL DEFAULT 0, Payed numeric(19,4) NOT NULL DEFAULT 0,
+  InterestDays integer, Interest numeric(19,4), DocumentDate timestamp, DocumentNr varchar(50), OpenItemNr varchar(50));
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('wfSysPrintVarTools.DataFunctions', 'Reminder', 1, 113, 4, 'dorrador.BusinessTasks.OpenItems.Reminders', 'dorrador.BusinessTasks.OpenItems.Reminders.PrintEvent'),
   ('SmartReports', 'LoadDataSource', 2, 113, 4, 'dorrador.BusinessTasks.OpenItems.Reminders', 'dorrador.BusinessTasks.OpenItems.Reminders.PrintEvent')
@@ -2547,6 +3088,9 @@ CREATE FUNCTION wf_text_eq_int(text, integer) RETURNS boolean LANGUAGE sql IMMUT
 CREATE FUNCTION wf_int_eq_text(integer, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS $$ SELECT $1::text = $2 $$;
 CREATE OPERATOR = (LEFTARG = text, RIGHTARG = integer, FUNCTION = wf_text_eq_int);
 CREATE OPERATOR = (LEFTARG = integer, RIGHTARG = text, FUNCTION = wf_int_eq_text);
+-- An approved request stands as an absence of the employee's resource in the planning.
+CREATE TABLE IF NOT EXISTS tdResourceAbsences (AbsenceID integer PRIMARY KEY, ResourceID integer, AllocFrom timestamp, AllocTo timestamp,
+  AbsenceDesc varchar(100), AbsenceTypeID integer NOT NULL DEFAULT 0, EmployeeLeaveRequestsID integer, CalendarID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdAbsenteeismTypes (AbsenteeismTypeID integer PRIMARY KEY, AbsenteeismTypeDesc varchar(100),
   SubstractFromTotal integer NOT NULL DEFAULT 0, IsSpecialLeave smallint NOT NULL DEFAULT 0, IsAbsenceReplacementRequired smallint NOT NULL DEFAULT 0,
   ApprovalChain smallint NOT NULL DEFAULT 0, AutoApprove smallint NOT NULL DEFAULT 0);
@@ -2696,11 +3240,20 @@ CREATE TABLE IF NOT EXISTS tdDatevTransferBatches (BatchID integer PRIMARY KEY, 
 -- and values; the calculation as the server process "AccountingLiquidity" (sParams the dialog's
 -- <Values>: txtLiquiditySchema, cboInterval 0 day/1 week/2 month, txtDateTo, ...).
 -- ---------------------------------------------------------------------------------------------
-CREATE TABLE IF NOT EXISTS tdLiquiditySchemaPos (PosID integer PRIMARY KEY, SchemaID integer, PosIndex integer NOT NULL DEFAULT 0,
+CREATE TABLE IF NOT EXISTS tdLiquiditySchemaPos (PosID integer, SchemaID integer, PosIndex integer NOT NULL DEFAULT 0,
   PosTypeID integer NOT NULL DEFAULT 0, MethodID integer NOT NULL DEFAULT 0, PosDescription varchar(255), PaymentCondition integer NOT NULL DEFAULT 0,
-  PosValue varchar(255));
+  PosValue varchar(255), CalcFormula varchar(255), ChangeSign smallint NOT NULL DEFAULT 0, ShowPosNumber smallint NOT NULL DEFAULT 0,
+  Bold smallint NOT NULL DEFAULT 0, Italic smallint NOT NULL DEFAULT 0, Underline smallint NOT NULL DEFAULT 0, BottomLine smallint NOT NULL DEFAULT 0,
+  TopLine smallint NOT NULL DEFAULT 0, ShowPos smallint NOT NULL DEFAULT -1, Color varchar(20), ColorNegativeValues varchar(20),
+  PRIMARY KEY (SchemaID, PosID));
+-- 094: the manual values of a schema's positions (copied with a copied schema, issue 27).
+CREATE TABLE IF NOT EXISTS tdLiquidityManualValues (SchemaID integer, PosID integer, Value numeric(19,4) NOT NULL DEFAULT 0, Date timestamp,
+  Description varchar(255));
 CREATE TABLE IF NOT EXISTS tdLiquidityMethods (MethodID integer PRIMARY KEY, MethodDescription varchar(255), Edition varchar(255),
   BusinessTask varchar(255), BusinessTaskFullName varchar(255));
+INSERT INTO tdLiquidityMethods (MethodID, MethodDescription, Edition, BusinessTask, BusinessTaskFullName) VALUES
+  (24, 'Sammelrechnungsstapel', '', 'dorrador.BusinessTasks.Accounting.AccountingLiquidity', 'dorrador.BusinessTasks.Accounting.AccountingLiquidity.CollectiveInvoiceBatches')
+  ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdLiquidityCalculations (CalcID integer PRIMARY KEY, UserName varchar(50), CalcDescription varchar(255), SchemaID integer,
   LiquidFunds numeric(19,4) NOT NULL DEFAULT 0, AllDivisions smallint NOT NULL DEFAULT 0, "interval" integer NOT NULL DEFAULT 0, StartDate timestamp, FirstDate timestamp);
 CREATE TABLE IF NOT EXISTS tdLiquidityCalcColumns (CalcID integer, ColumnIndex integer, ColumnDescription varchar(255), PRIMARY KEY (CalcID, ColumnIndex));
@@ -2718,6 +3271,19 @@ ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS MarketingAttribute varchar(100)
   ADD COLUMN IF NOT EXISTS PortalID varchar(50), ADD COLUMN IF NOT EXISTS NoNewsletters smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdProspects (ProspectID integer PRIMARY KEY, AddressID integer, ProspectNumber varchar(50), ProspectGroup varchar(50),
   Representative integer NOT NULL DEFAULT 0, ProspectSource varchar(100));
+-- 095: who created and changed the rows that the role dialogs save (issue 27).
+ALTER TABLE tdProspects ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdPartners ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdCompetitors ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdEmployees ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
+-- A new employee becomes a resource (121 Resource.glGetEmployeeResource) of no group.
+ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS ResourceTypeID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ResourceDesc varchar(255),
+  ADD COLUMN IF NOT EXISTS ResourceGroupID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS UserInitials varchar(50);
 CREATE TABLE IF NOT EXISTS tdAddressSectors (AddressID integer PRIMARY KEY, IndustrySectorID integer);
 CREATE TABLE IF NOT EXISTS tdMarketingGroupMembers (MarketingGroup varchar(100), AddressID integer);
 CREATE TABLE IF NOT EXISTS tdCMSSiteTypeCreateProspects (SiteTypeID integer PRIMARY KEY, FieldInfo text, FieldNames text, FieldKeys text,
@@ -2744,9 +3310,12 @@ INSERT INTO tdCMSSiteTypeCreateProspectFields (SiteTypeID, FieldName, Mandetory,
 -- ---------------------------------------------------------------------------------------------
 -- 017 BusinessTasks.Base.DataView.DataViews: the computed-field and temp-table handlers of the
 -- data views (DataViewData events of 049 by view name: before fills temp rows and adds fields,
--- after fills the computed values; EntityHistoryRecords and UserAttributes are named per view by
--- the customer's own views, so they have no row here). The temp rows they write, and the day view
--- "CurrentMonth" over them (ViewOrder the day of the month).
+-- after fills the computed values; UserAttributes is named per view by the customer's own views,
+-- so it has no row here; EntityHistoryRecords runs before every view (Common) and fills the temp
+-- rows of a view "EntityHistoryRead<entity>" or "EntityHistoryChange<entity>" from the records
+-- the user last read or saved, tsEntityRecordHistory). The temp rows they write, the day view
+-- "CurrentMonth" over them (ViewOrder the day of the month) and the customers last read; each
+-- temp view reads its own rows.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tsDataViewTemp (ClientID varchar(50), TempID integer, TempSubID integer NOT NULL DEFAULT 0,
   DataViewName varchar(100), ViewOrder integer NOT NULL DEFAULT 0);
@@ -2773,12 +3342,72 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('DataViewData', 'Tasks', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.TaskFields'),
   ('DataViewData', 'Tasks', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.TaskFields')
 ON CONFLICT DO NOTHING;
-INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES
-  ('CurrentMonth', 'Aktueller Monat', 'tsDataViewTemp', 'TempID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName, DefaultClause) VALUES
+  ('CurrentMonth', 'Aktueller Monat', 'tsDataViewTemp', 'TempID', 'tsDataViewTemp.DataViewName=''CurrentMonth''') ON CONFLICT DO NOTHING;
 INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES
   ('CurrentMonth', 'TempID', 'Tag', 1, '*'), ('CurrentMonth', 'ViewOrder', 'Tag im Monat', 1, '*') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1701, 'Aktueller Monat', 'tsDataViewTemp.ViewOrder') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1701, 'CurrentMonth') ON CONFLICT DO NOTHING;
+-- The documents view: Document turns each document into its link (DocumentContent, computed).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'Documents', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.Document'),
+  ('DataViewData', 'Documents', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.Document');
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES ('Documents', 'Dokumente', 'tdDocuments', 'DocumentID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category, CustomField) VALUES
+  ('Documents', 'DocumentID', 'Dokument', 1, '*', 0), ('Documents', 'DocumentType', 'Typ', 1, '*', 0), ('Documents', 'DocumentDesc', 'Bezeichnung', 0, '*', 0),
+  ('Documents', 'DocumentContent', 'Inhalt', 0, '*', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1702, 'Dokumente', 'tdDocuments.DocumentID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1702, 'Documents') ON CONFLICT DO NOTHING;
+-- The product list view: ProductListTemp puts the products of a product list (tdProductLists, the
+-- view's user member ProductList) into the client's temp rows.
+CREATE TABLE IF NOT EXISTS tdProductLists (ProductListID integer PRIMARY KEY, ProductListDesc varchar(255), AddressID integer NOT NULL DEFAULT 0,
+  PortalSubID integer NOT NULL DEFAULT 0, PortalSubType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductListPositions (PosID integer PRIMARY KEY, ProductListID integer, PosIndex integer NOT NULL DEFAULT 0,
+  ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'ProductListTemp', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.ProductListTemp');
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName, DefaultClause) VALUES
+  ('ProductListTemp', 'Produktliste', 'tsDataViewTemp', 'TempID', 'tsDataViewTemp.DataViewName=''ProductListTemp''') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES ('ProductListTemp', 'TempID', 'Artikel', 1, '*') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1703, 'Produktliste', 'tsDataViewTemp.TempID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1703, 'ProductListTemp') ON CONFLICT DO NOTHING;
+-- The mail view: EMailDataview fills the computed mail columns (body, addresses, priority, attachments)
+-- of each mail (tdMailInfos) from the loaded mail.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'EMail', 1, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.EMailDataview'),
+  ('DataViewData', 'EMail', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.EMailDataview');
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES ('EMail', 'E-Mails', 'tdMailInfos', 'MailID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category, CustomField)
+  SELECT 'EMail', f, f, 0, '*', CASE WHEN f IN ('MailID', 'Subject') THEN 0 ELSE -1 END FROM (VALUES ('MailID'), ('Subject'), ('MailBody'), ('EMailFrom'),
+  ('EMailTo'), ('EMailCC'), ('EMailBCC'), ('EMailFromAlias'), ('EMailToAlias'), ('EMailCCAlias'), ('EMailBCCAlias'), ('EMailFromAliasMail'),
+  ('EMailToAliasMail'), ('EMailCCAliasMail'), ('EMailBCCAliasMail'), ('Priority'), ('PriorityShort'), ('Documents'), ('DocumentsLink'),
+  ('HasDocumentsFlag'), ('ReceivedDateDayMonth'), ('ReceivedDateTimeShort'), ('MailRead')) v(f) ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1704, 'E-Mails', 'tdMailInfos.MailID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1704, 'EMail') ON CONFLICT DO NOTHING;
+-- The search history view: EntityHistoryFields describes each search a user ran on an entity
+-- (tsEntitySearchHistory: the search's values as XML).
+CREATE TABLE IF NOT EXISTS tsEntitySearchHistory (SearchID integer PRIMARY KEY, EntityName varchar(100), UserName varchar(50), SearchDate timestamp,
+  SearchParams text);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'EntitySearchHistory', 2, 1, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.EntityHistoryFields');
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES ('EntitySearchHistory', 'Suchen', 'tsEntitySearchHistory', 'SearchID') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category, CustomField) VALUES
+  ('EntitySearchHistory', 'EntityName', 'Bereich', 0, '*', 0), ('EntitySearchHistory', 'SearchDesc', 'Suche', 0, '*', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1705, 'Suchen', 'tsEntitySearchHistory.SearchID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1705, 'EntitySearchHistory') ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tsEntityRecordHistory (EntityName varchar(100), UserName varchar(50), RecordHistory text, RecordSaveHistory text,
+  PRIMARY KEY (EntityName, UserName));
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('DataViewData', 'Common', 1, 17, 4, 'dorrador.BusinessTasks.Base.DataView.DataViews', 'dorrador.BusinessTasks.Base.DataView.DataViews.EntityHistoryRecords')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName, DefaultClause) VALUES
+  ('EntityHistoryReadCustomers', 'Zuletzt gelesene Kunden', 'tsDataViewTemp', 'TempID', 'tsDataViewTemp.DataViewName=''EntityHistoryReadCustomers''')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES
+  ('EntityHistoryReadCustomers', 'TempID', 'Kunde', 1, '*'), ('EntityHistoryReadCustomers', 'TempSubID', 'Reihenfolge', 1, '*'),
+  ('EntityHistoryReadCustomers', 'ClientID', 'Sitzung', 0, '*') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1706, 'Zuletzt gelesene Kunden', 'tsDataViewTemp.TempSubID') ON CONFLICT DO NOTHING;
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1706, 'EntityHistoryReadCustomers') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 029 shopping cart: site type 29 (class 17) adds products to the visitor's cart (site 29), site
@@ -2924,7 +3553,8 @@ INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdCMSSites', 1000), ('
 -- the CSV/XML import templates.
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS AccountNumber varchar(50), ADD COLUMN IF NOT EXISTS BankNumber varchar(20),
-  ADD COLUMN IF NOT EXISTS DocumentNumberTag integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ImpersonalAccountID integer NOT NULL DEFAULT 0;
+  ADD COLUMN IF NOT EXISTS DocumentNumberTag integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ImpersonalAccountID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CurrUnit varchar(10);
 ALTER TABLE tdBankDataS ADD COLUMN IF NOT EXISTS BankNumber varchar(20), ADD COLUMN IF NOT EXISTS BankAccountNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdBankAccountImportBatches (BankRecordBatchID integer PRIMARY KEY, UserInitials varchar(50), ImportDate timestamp,
   BankAccountID integer, StatementName varchar(100), DocumentNumber varchar(50), StatementDate timestamp, BatchDesc varchar(50),
@@ -2936,7 +3566,12 @@ CREATE TABLE IF NOT EXISTS tdBankAccountImportRecords (BankRecordID integer PRIM
   RefText1 varchar(35), RefText2 varchar(35), RefText3 varchar(35), RefText4 varchar(35), RefText5 varchar(50), RefText varchar(4000), MemoText varchar(4000),
   PaymentRefInfo varchar(100), CustomerID integer NOT NULL DEFAULT 0, SupplierID integer NOT NULL DEFAULT 0, ImpersonalAccountID integer NOT NULL DEFAULT 0,
   TemplateID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0, BookingRecognition varchar(50), BookingTextID integer NOT NULL DEFAULT 0,
-  CostCenterID integer NOT NULL DEFAULT 0, CostObjectiveID integer NOT NULL DEFAULT 0, SessionID integer NOT NULL DEFAULT 0, Flag integer NOT NULL DEFAULT 0);
+  CostCenterID integer NOT NULL DEFAULT 0, CostObjectiveID integer NOT NULL DEFAULT 0, SessionID integer NOT NULL DEFAULT 0, Flag integer NOT NULL DEFAULT 0,
+  SessionPosID integer NOT NULL DEFAULT 0, BookingTextBank varchar(255));
+CREATE TABLE IF NOT EXISTS tdBookingTexts (BookingTextID integer PRIMARY KEY, BookingText varchar(255));
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxCode integer, ADD COLUMN IF NOT EXISTS TaxKeySuggestion integer;
+CREATE TABLE IF NOT EXISTS tsImportFields (ImportType varchar(50), FieldName varchar(100));
+CREATE TABLE IF NOT EXISTS tsBankNumbers (BankBic varchar(11), BankNumber varchar(20), BankName varchar(100));
 CREATE TABLE IF NOT EXISTS tdBankAccountImportRecordOpenItems (BankRecordID integer, OpenItemID integer, OpenItemType integer NOT NULL DEFAULT 0,
   SplitValuePayed numeric(19,4) NOT NULL DEFAULT 0, CashDiscount numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdImportDetectionGeneral (PropertyName varchar(100) PRIMARY KEY, PropertyValue varchar(255));
@@ -2947,12 +3582,10 @@ CREATE TABLE IF NOT EXISTS tdImportDetectionRules (ImportDetectionRuleID integer
 CREATE TABLE IF NOT EXISTS tdImportDetectionRuleConditions (ImportDetectionRuleID integer, DetectionConditionName varchar(100), SimpleConditionsValue varchar(255),
   UseCondition smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdImportDetectionRuleActions (ImportDetectionRuleID integer, DetectionActionName varchar(100), SimpleActionsValue varchar(255));
-CREATE TABLE IF NOT EXISTS tdImportTemplates (TemplateID integer PRIMARY KEY);
 ALTER TABLE tdImportTemplates ADD COLUMN IF NOT EXISTS TemplateDesc varchar(100), ADD COLUMN IF NOT EXISTS ImportType varchar(50),
   ADD COLUMN IF NOT EXISTS Seperator varchar(5), ADD COLUMN IF NOT EXISTS SeperatorField varchar(5), ADD COLUMN IF NOT EXISTS ContainsHeader smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS DecimalSign varchar(5), ADD COLUMN IF NOT EXISTS TextEncoding integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ChangeSign smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
-CREATE TABLE IF NOT EXISTS tdImportTemplateFields (TemplatePosID integer PRIMARY KEY, TemplateID integer, FieldName varchar(100), OrderIndex integer);
 CREATE TABLE IF NOT EXISTS tdImportXMLTemplates (TemplateID integer PRIMARY KEY, TemplateDesc varchar(100), DefaultNamespace varchar(255));
 INSERT INTO tdImportXMLTemplates (TemplateID, TemplateDesc, DefaultNamespace) VALUES
   (2, 'camt.053.001.02', 'urn:iso:std:iso:20022:tech:xsd:camt.053.001.02'), (3, 'camt.053.001.04', 'urn:iso:std:iso:20022:tech:xsd:camt.053.001.04')
@@ -2980,7 +3613,8 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('TimerService', 'Timer', 1, 2, 3, 'dorrador.BusinessTasks.Reporting.MapReports', 'dorrador.BusinessTasks.Reporting.MapReports.AddressCoordinatesTimerService'),
   ('MapReportMethods', 'GetCoordinatesNominatim', 1, 1, 4, 'Geocoder', 'Geocoder.GeocoderSetting')
 ON CONFLICT DO NOTHING;
--- 050: an impersonal account's own DATEV number and whether DATEV books its tax itself.
+-- 050: an impersonal account's own DATEV number and whether DATEV books its tax itself; the
+-- language codes DATEV gets for a customer's or supplier's language.
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS DatevAccount varchar(20), ADD COLUMN IF NOT EXISTS DatevAutomatic smallint NOT NULL DEFAULT 0;
 
 -- ---------------------------------------------------------------------------------------------
@@ -3146,7 +3780,9 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
 INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES
   (70, 'ChartDiagram', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.ChartDiagram') ON CONFLICT DO NOTHING;
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
-  ('PurchaseOrder', 'Save', 2, 2, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.EventPurchaseOrderSave') ON CONFLICT DO NOTHING;
+  ('PurchaseOrder', 'Save', 2, 2, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.EventPurchaseOrderSave'),
+  ('SalesOrder', 'Save', 2, 105, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.EventSalesOrderSave'),
+  ('SalesOrder', 'Delete', 1, 105, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.EventSalesOrderDelete') ON CONFLICT DO NOTHING;
 INSERT INTO tdCMSContentTypeClasses (ContentTypeClassID, AssemblyName, ClassName) VALUES
   (3101, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.PayPal'),
   (3102, 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras', 'dorrador.BusinessTasks.CMS.CMSContentTypes.CMSContentExtras.ProductAvailability')
@@ -3265,6 +3901,12 @@ CREATE TABLE IF NOT EXISTS tdSCProductProfiles (ProductProfileID integer PRIMARY
   PriceListID integer NOT NULL DEFAULT 0, LanguageID varchar(10));
 CREATE TABLE IF NOT EXISTS tdSCProductProfileProperties (ProductProfileID integer NOT NULL, PropertyName varchar(100) NOT NULL, PropertyValue varchar(500),
   PRIMARY KEY (ProductProfileID, PropertyName));
+-- 097 (issue 27): a profile's field assignments (copied with a copied profile, SCProductProfiles) and its name.
+ALTER TABLE tdSCProductProfiles ADD COLUMN IF NOT EXISTS ProfileDesc varchar(255);
+CREATE TABLE IF NOT EXISTS tdSCProductProfileFieldAssignments (ProductProfileFieldAssignmentID integer PRIMARY KEY, ProductProfileID integer,
+  FieldID integer NOT NULL DEFAULT 0, MaxFieldLength integer NOT NULL DEFAULT 0, Decimals integer NOT NULL DEFAULT 0, Param1Name varchar(100),
+  Param1Value varchar(255), Param2Name varchar(100), Param2Value varchar(255), Param3Name varchar(100), Param3Value varchar(255), Param4Name varchar(100),
+  Param4Value varchar(255), FixText varchar(255), ShopTypeFieldID integer NOT NULL DEFAULT 0, ShopFieldName varchar(100), ValueMapping integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSCProductProfileFieldMappings (ProductProfileID integer NOT NULL, ShopField varchar(100), ProductField varchar(100));
 CREATE TABLE IF NOT EXISTS tdSCProducts (SCProductID integer PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0,
   VariantID integer NOT NULL DEFAULT 0, ShopProductID varchar(50), SyncDate timestamp);
@@ -3317,8 +3959,6 @@ INSERT INTO tdWebShopProducts (ProductID) VALUES (9471) ON CONFLICT DO NOTHING;
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdPriceLists ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdDiscountLists ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
-CREATE TABLE IF NOT EXISTS tdPriceListProducts (PriceListID integer NOT NULL, ProductID integer NOT NULL, VariantID integer NOT NULL DEFAULT 0,
-  Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0);
 ALTER TABLE tdPriceListProducts ADD COLUMN IF NOT EXISTS PriceID integer;
 CREATE TABLE IF NOT EXISTS tdDiscountListProducts (DiscountID integer PRIMARY KEY, DiscountListID integer, ProductID integer,
   VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0);
@@ -3465,7 +4105,8 @@ INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, AddressI
 -- processing rows it writes once a mail is saved; sales order 7901 of address 7901 to mail.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdMailTemplates (MailTemplateID integer PRIMARY KEY, MailTemplateFrom varchar(255),
-  CreateContact smallint NOT NULL DEFAULT 0, ContactDesc varchar(255), ContactResult varchar(100), ContactTopic varchar(100), ContactType varchar(100));
+  CreateContact smallint NOT NULL DEFAULT 0, ContactDesc varchar(255), ContactResult varchar(100), ContactTopic varchar(100), ContactType varchar(100),
+  IsSignature smallint NOT NULL DEFAULT 0, MailTemplateName varchar(255));
 CREATE TABLE IF NOT EXISTS tdWorkflowRuleProcessings (ProcessingID integer PRIMARY KEY, RuleID integer, ProcessingDate timestamp,
   EntityID integer NOT NULL DEFAULT 0, RecordID integer NOT NULL DEFAULT 0);
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS DeliveryAddressID integer NOT NULL DEFAULT 0,
@@ -3558,7 +4199,6 @@ CREATE TABLE IF NOT EXISTS tdebayItems (ItemID varchar(50) NOT NULL, Transaction
   Paid smallint NOT NULL DEFAULT 0, Shipped smallint NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0,
   SendFeedback smallint NOT NULL DEFAULT 0);
 -- The memo properties (tokens, invoice text) the eBay settings read.
-CREATE TABLE IF NOT EXISTS tdGeneralPropertiesMemo (PropertyName varchar(100) PRIMARY KEY, PropertyMemo text);
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('ebayResetProductAvailable', 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.ProcessResetProductAvailable', 50)
 ON CONFLICT DO NOTHING;
@@ -3581,6 +4221,24 @@ INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementInd
 INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (820, 'PPPClientID', 'client'),
   (820, 'PPPSecret', 'secret'), (820, 'Sandbox', '-1'), (820, 'ConfirmationPageID', '82'),
   (820, 'TransactionDescription', 'Webshop') ON CONFLICT DO NOTHING;
+-- PayPal Express (element type 824, element 3101 on page 3101): the PayPal button of the visitor's
+-- cart (its gross sum, the cart as reference); on approval the order is created, checked against
+-- PayPal's order (Orders API v2), captured, and the order mail gets the PDFs of the coupons sold in
+-- the cart (their print layout's document).
+-- A refused payment deletes the order again, which the delete journal keeps.
+CREATE TABLE IF NOT EXISTS tdOrderDeleteJournal (DeleteID integer PRIMARY KEY, NumberRange varchar(50), OrderNumber varchar(50), UserName varchar(50),
+  DeleteDate timestamp, OrderTypeDesc varchar(100), CustomerNumber varchar(50), Matchcode varchar(100), OrderSumGross numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCouponPrintLayouts (LayoutID integer PRIMARY KEY, CouponID integer, IsDefault smallint NOT NULL DEFAULT 0,
+  PreviewDocumentID integer NOT NULL DEFAULT 0, DocumentID integer NOT NULL DEFAULT 0);
+ALTER TABLE tdWPShoppingCartPos ADD COLUMN IF NOT EXISTS SaleCouponID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SaleCouponLayoutID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SaleCouponValue numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SaleCouponText varchar(1000);
+INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
+  (824, 'PayPalExpress', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus', 'dorrador.FrontendApp.WebPortal.Elements.PPExpress.PayPalExpress') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (3101, 1, 'PayPal Express') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
+  (3101, 1, 3101, 0, 1, 'PayPalExpress', 824) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (3101, 'ClientID', 'client'), (3101, 'Secret', 'secret'),
+  (3101, 'Sandbox', '-1'), (3101, 'SuccessPageID', '82'), (3101, 'ErrorPageID', '82'), (3101, 'Await', '-1') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 014 FrontendApp.Webshop.ASPWebshop: what the shop's product list and cart read of a product
@@ -3630,7 +4288,6 @@ INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, Country) VALUES (1401,
 INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID) VALUES (1401, 1401, 'K-1401', 'EUR', 0, 1, 'DE', 1401) ON CONFLICT DO NOTHING;
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Template_WebShopCustomer', '1401') ON CONFLICT DO NOTHING;
 -- The EU countries where a new buyer's taxation follows his VAT id.
-CREATE TABLE IF NOT EXISTS tdTaxEUCountries (CountryID varchar(10) PRIMARY KEY);
 -- Web orders of shop 14 become sales orders of type 2 ('Auftrag', shop property 38).
 INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 38, '2') ON CONFLICT DO NOTHING;
 -- Extra order-mail recipients by product number prefix or product group.
@@ -3682,6 +4339,9 @@ CREATE TABLE IF NOT EXISTS tdMarketingTargetGroups (TargetGroupID integer PRIMAR
   TargetGroupFilterAll integer NOT NULL DEFAULT 0, Additive integer NOT NULL DEFAULT 0, ContactMethod integer NOT NULL DEFAULT 0,
   OnlyContacts integer NOT NULL DEFAULT 0, AddressAttributesClause text, ContactAttributesClause text, ContactFilterClause text,
   ContactGroups varchar(255), CRMEventID integer NOT NULL DEFAULT 0, CRMEventType integer NOT NULL DEFAULT 0, AutoRecalcDynamic smallint NOT NULL DEFAULT 0);
+-- 099: who created and changed a target group (TargetGroups save, issue 27).
+ALTER TABLE tdMarketingTargetGroups ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
 CREATE TABLE IF NOT EXISTS tdMarketingTargetGroupFilter (TargetGroupID integer, AddressID integer, AdditionalAddress smallint NOT NULL DEFAULT 0,
   DynamicGroupName varchar(100));
 CREATE TABLE IF NOT EXISTS tdMarketingTargetGroupsDynamic (TargetGroupID integer, DynamicGroupName varchar(100));
@@ -3694,6 +4354,47 @@ CREATE TABLE IF NOT EXISTS tdMarketingActivityAddresses (ActivityID integer, Add
   EMail varchar(100), Status varchar(255));
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('SendSerieMail', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SendSerieMail', 50) ON CONFLICT DO NOTHING;
+-- 104's other handlers by the events raised for them: the CRM contact of a mail (MailTools
+-- AddContact, after; a saved mail's sender, Mail SaveInfo), the newsletter's own placeholders;
+-- the dynamic target groups a target group names (tsDynamicTargetGroups, their settings in Params).
+ALTER TABLE tdMarketingTargetGroupsDynamic ADD COLUMN IF NOT EXISTS IsMandatory smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Params text;
+CREATE TABLE IF NOT EXISTS tdMarketingTargetGroupContacts (TargetGroupID integer, AddressID integer, ContactID integer);
+ALTER TABLE tdSalesContacts ADD COLUMN IF NOT EXISTS ActivityID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CRMEvent integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesProject integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS OpportunityID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ReferenceSalesOrderID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferencePurchaseOrderID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdSalesContactResults ADD COLUMN IF NOT EXISTS FollowUpPeriod integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MarketingScore integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TaskTeamID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TaskUserInitials varchar(50);
+ALTER TABLE tdSalesContactTypes ADD COLUMN IF NOT EXISTS MarketingScore integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tsDynamicTargetGroups (DynamicGroupName varchar(100) PRIMARY KEY, BusinessComponent varchar(255), BusinessTaskFullName varchar(255));
+INSERT INTO tsDynamicTargetGroups (DynamicGroupName, BusinessComponent, BusinessTaskFullName) VALUES
+  ('AddressAttributes', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.AddressAttributes'),
+  ('AddressNewsletter', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.AddressNewsletter'),
+  ('ClientsByRegion', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.ClientsByRegion'),
+  ('ContactAttributes', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.ContactAttributes'),
+  ('ContactNewsletter', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.ContactNewsletter'),
+  ('CustomersByPriceList', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.CustomersByPriceList'),
+  ('SalesProductGroups', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesProductGroups'),
+  ('SalesTurnover', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesTurnover')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('MailTools', 'AddContact', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.EventMailTools'),
+  ('Mail', 'SaveInfo', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.MailCreateContact'),
+  ('PlaceHolders', 'SetCustomPlaceholders', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.EventNewsletterPlaceholder')
+  ON CONFLICT DO NOTHING;
+-- 104's mail sequences, checked by the timer service: a sequence's entries (sent AfterDays after an
+-- address's assignment), the assignments and the send log; a sequence with nothing due is checked
+-- again the next day at its StartCheckTime.
+CREATE TABLE IF NOT EXISTS tdMailSequences (MailSequenceID integer PRIMARY KEY, MailSequenceDesc varchar(255), InProcess smallint NOT NULL DEFAULT 0,
+  MaxDays integer NOT NULL DEFAULT 0, StartCheckTime varchar(10), NextCheckDate timestamp);
+CREATE TABLE IF NOT EXISTS tdMailSequenceEntries (MailSequenceEntryID integer PRIMARY KEY, MailSequenceID integer, AfterDays integer NOT NULL DEFAULT 0,
+  MailTemplateID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdMailSequenceAddressAssignments (MailSequenceAssignID integer PRIMARY KEY, MailSequenceID integer, AddressID integer,
+  ContactID integer NOT NULL DEFAULT 0, AssignDate timestamp);
+CREATE TABLE IF NOT EXISTS tdMailSequenceSendLog (MailSequenceEntryID integer, AddressID integer, ContactID integer NOT NULL DEFAULT 0, MailID integer,
+  SendDate timestamp);
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS NoNewsletters smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS NewsletterRegistrationState integer NOT NULL DEFAULT 0;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('TimerService', 'Timer', 1, 104, 3, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.TimerMailSequence') ON CONFLICT DO NOTHING;
 -- 010's transfer of a partner's sales contact (BusinessLink2/TransferSalesContact, ISysEvents2):
 -- the partner by its number, the foreign IDs the contact keeps, the lead's transfer protocol.
 ALTER TABLE tdPartners ADD COLUMN IF NOT EXISTS PartnerNumber varchar(50);
@@ -3702,10 +4403,60 @@ ALTER TABLE tdLeads ADD COLUMN IF NOT EXISTS LeadTransferProtocoll text, ADD COL
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('BusinessLink2', 'TransferSalesContact', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferSalesContact')
   ON CONFLICT DO NOTHING;
+-- 075 BusinessLinkMethods, the business link's entry: a partner system calls a method for an access
+-- area (the user it logs in as, through the licence check, is a registry setting) as a caller
+-- (customer, supplier, employee, partner by number) with its password (tdBusinessLinkPasswords);
+-- the method must be granted (tdBusinessLinkAccess, '*' rows of the caller or of all callers) and
+-- is processed at once unless tsBusinessLinkMethods says otherwise; each call is journalled
+-- (tdBusinessLinkRequestJournal) and reaches the BusinessLink/BusinessLink2 handlers by method name.
+-- The other way, a call into a supplier's system goes to the link of its password row (OutURL ...).
+CREATE TABLE IF NOT EXISTS tdBusinessLinkPasswords (RecordID integer, EntityID integer, InPassword varchar(255), Accept smallint NOT NULL DEFAULT 0,
+  OwnPermissions smallint NOT NULL DEFAULT 0, Impersonate smallint NOT NULL DEFAULT 0, OutURL varchar(255), OutAccessArea varchar(100),
+  OutCallerNumber varchar(50), OutPassword varchar(255), PRIMARY KEY (RecordID, EntityID));
+CREATE TABLE IF NOT EXISTS tdBusinessLinkAccess (RecordID integer, EntityID integer, MethodName varchar(100), PermissionName varchar(100),
+  Accept smallint NOT NULL DEFAULT 0, Process smallint NOT NULL DEFAULT 0, TaskUser varchar(50), PRIMARY KEY (RecordID, EntityID, MethodName, PermissionName));
+CREATE TABLE IF NOT EXISTS tdBusinessLinkRequestJournal (RequestID integer PRIMARY KEY, RequestDate timestamp, RequestMethod varchar(100),
+  RecordNumber varchar(50), EntityID integer NOT NULL DEFAULT 0, RecordID integer NOT NULL DEFAULT 0, RequestData text, Result integer NOT NULL DEFAULT 0, Message text);
+CREATE TABLE IF NOT EXISTS tsBusinessLinkMethods (MethodName varchar(100) PRIMARY KEY, MethodDesc varchar(255), DirectProcess smallint NOT NULL DEFAULT 0);
+INSERT INTO tsBusinessLinkMethods (MethodName, MethodDesc) VALUES ('TransferSalesContact', 'Kontakt eines Partners') ON CONFLICT DO NOTHING;
+INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (0, 0, 'TransferSalesContact', '*', -1, -1) ON CONFLICT DO NOTHING;
+-- 010 TransferProducts (BusinessLink2/TransferProducts): a supplier names products of its system,
+-- which are fetched from it (GetTransferProducts) and imported with their units, group,
+-- descriptions and the supplier's prices and discounts (table definition web/ie50/Transfer/products).
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ProductERPID varchar(50), ADD COLUMN IF NOT EXISTS CreationDate timestamp,
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdProductGroups ADD COLUMN IF NOT EXISTS ProductGroupDesc varchar(255);
+ALTER TABLE tdProductSuppliers ADD COLUMN IF NOT EXISTS CurrUnit varchar(10), ADD COLUMN IF NOT EXISTS ProductPurchaseNumber varchar(100),
+  ADD COLUMN IF NOT EXISTS ProductPurchaseName1 varchar(255), ADD COLUMN IF NOT EXISTS ProductPurchaseName2 varchar(255),
+  ADD COLUMN IF NOT EXISTS PriceDate timestamp, ADD COLUMN IF NOT EXISTS PurchaseUnit varchar(50);
+CREATE TABLE IF NOT EXISTS tdProductSupplierPrices (PriceID integer PRIMARY KEY, SupplierID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductSupplierDiscounts (DiscountID integer PRIMARY KEY, SupplierID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('BusinessLink2', 'TransferProducts', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferProducts');
+INSERT INTO tsBusinessLinkMethods (MethodName, MethodDesc) VALUES ('TransferProducts', 'Artikel eines Lieferanten') ON CONFLICT DO NOTHING;
+INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (0, 0, 'TransferProducts', '*', -1, -1) ON CONFLICT DO NOTHING;
+-- 010's other partner methods by the names their code checks (BusinessLink, ISysEvents: the open
+-- inventories with their warehouses, an inventory's positions of a warehouse, the counted
+-- quantities saved) or by their class names (BusinessLink2, ISysEvents2, as TransferSalesContact).
+ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS IsClosed smallint NOT NULL DEFAULT 0;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('BusinessLink', 'GetInventories', 1, 1, 3, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.GetInventories'),
+  ('BusinessLink', 'ReadInventory', 1, 1, 3, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.ReadInventory'),
+  ('BusinessLink', 'SaveInventory', 1, 1, 3, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.SaveInventory'),
+  ('BusinessLink2', 'TransferContracts', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferContracts'),
+  ('BusinessLink2', 'TransferProspects', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferProspects'),
+  ('BusinessLink2', 'TransferUserData', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferUserData'),
+  ('BusinessLink2', 'UpdateHosting', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.UpdateHosting')
+  ON CONFLICT DO NOTHING;
 
 -- 118 BusinessTasks.PrintServices: what the print-form export/import reads and writes of a form
 -- and of a section's cells.
 ALTER TABLE tdPrintForms ADD COLUMN IF NOT EXISTS DesignType integer NOT NULL DEFAULT 0;
+-- The forms an order prints with (gsGetFormsToPrint): the order's customer group, the customer's own form.
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS CustomerGroup varchar(50);
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS PrintVariants integer NOT NULL DEFAULT 0;
 -- Print batches (tsPrintBatches), their positions (tsPrintBatch: the record, its form in Parameter)
 -- and the batch types naming the IBatchPrintState class run once a batch is printed.
 CREATE TABLE IF NOT EXISTS tsPrintBatchTypes (BatchTypeID integer PRIMARY KEY, BatchTypeDesc varchar(100), BatchCommitPage varchar(255),
