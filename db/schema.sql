@@ -1913,7 +1913,7 @@ ALTER TABLE tdOpenItemsDebtMain ADD COLUMN IF NOT EXISTS OpenItemNr varchar(50),
   ADD COLUMN IF NOT EXISTS SumInvoiced numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumInvoicedInternal numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS SumPayed numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumPayedInternal numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS SumCashDiscount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SumCashDiscountInternal numeric(19,4) NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS Completed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReminderLevel integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Completed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReminderLevel integer DEFAULT 0,
   ADD COLUMN IF NOT EXISTS VATNotDue integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CreditCard varchar(50), ADD COLUMN IF NOT EXISTS CreditCardNumber varchar(50),
   ADD COLUMN IF NOT EXISTS CreditCardCheckNumber varchar(10), ADD COLUMN IF NOT EXISTS CreditCardValidTo integer, ADD COLUMN IF NOT EXISTS CreditCardPermission varchar(50),
   ADD COLUMN IF NOT EXISTS CreditCardHolder varchar(100), ADD COLUMN IF NOT EXISTS TaxKey integer, ADD COLUMN IF NOT EXISTS OPBankDataID integer,
@@ -2878,6 +2878,8 @@ CREATE TABLE IF NOT EXISTS tdBasicProductionOrders (OrderID integer PRIMARY KEY,
   VariantID integer NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, ResultBaseQuantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50),
   Quantity numeric(19,4) NOT NULL DEFAULT 0, MemoText text, DeliveryDate timestamp, DivisionNr integer NOT NULL DEFAULT 0, IsCompleted smallint NOT NULL DEFAULT 0);
 INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc) VALUES (1, 'Bestellung'), (3, 'Lieferung') ON CONFLICT DO NOTHING;
+-- 128 PurchaseHistory SerialNumbers: the type initials its card shows for a purchase order
+ALTER TABLE tdPurchaseOrderTypes ADD COLUMN IF NOT EXISTS TypeInitials varchar(10);
 INSERT INTO tdSuppliers (SupplierID, SupplierNumber, Matchcode, CurrencyUnit, Taxation, MinOrderValue) VALUES
   (9661, '70001', 'Stahlhandel', 'EUR', 96, 0), (9662, '70002', 'Kleinlieferant', 'EUR', 96, 500) ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, Taxation) VALUES (9651, 'P-9651', 'Welle', 'Stk', 96), (9652, 'P-9652', 'Baugruppe', 'Stk', 96),
@@ -3805,6 +3807,13 @@ CREATE TABLE IF NOT EXISTS tdCommissionGroups (CommissionGroupName varchar(50) P
 INSERT INTO tdCommissionGroups (CommissionGroupName, CommissionGroupDesc, CommissionBase, CommissionDueType, CommissionRate) VALUES
   ('AUSSEN', 'Außendienst', 1, 0, 5), ('INNEN', 'Innendienst', 0, 0, 2.5), ('SHOP', 'Webshop', 3, 0, 1)
 ON CONFLICT DO NOTHING;
+-- DiscountLists, DiscountListsList: the lists' type, validity, external discount and action list;
+-- they count and look up through the data source External2, whose connection the session keeps
+-- as client value ExternalDatabase2 (here the database itself, through the stand-in).
+ALTER TABLE tdDiscountLists ADD COLUMN IF NOT EXISTS DiscountListType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ValidFrom timestamp,
+  ADD COLUMN IF NOT EXISTS ValidTo timestamp, ADD COLUMN IF NOT EXISTS ExternalDiscount smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ActionDiscountList integer;
+INSERT INTO tsClientValues (ClientID, ValueName, ClientValue) SELECT ClientID, 'ExternalDatabase2',
+  'Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise' FROM tsClients ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 033 CMS transfer: the tables a site-group export takes (tsCMSTransfer: key field and the fields

@@ -126,7 +126,7 @@ namespace SqlServer
         {
             var names = new Dictionary<string, string>();
             var declared = ((StandInConnection)Connection).Declared;
-            return mRun(c => new StandInReader(c.ExecuteReader(behavior), names, declared), false, names);
+            return mRun(c => new StandInReader(c.ExecuteReader(behavior), names, declared, c.Transaction), false, names);
         }
 
         // The first row of a procedure's result gives its output parameters, column by name.
@@ -141,7 +141,8 @@ namespace SqlServer
         }
 
         // Runs the statement; inside a transaction a savepoint keeps a failed statement from
-        // aborting the whole transaction, which SQL Server leaves open after most errors.
+        // aborting the whole transaction, which SQL Server leaves open after most errors. The
+        // savepoint ends with the statement (a reader's when it is closed).
         T mRun<T>(Func<NpgsqlCommand, T> run, bool release, Dictionary<string, string> names = null)
         {
             var conn = (StandInConnection)Connection;
@@ -154,6 +155,7 @@ namespace SqlServer
                 tx?.Save("tsql");
                 try
                 {
+                    mTextToPlace(c);
                     T result = run(c);
                     if (release) tx?.Release("tsql");
                     return result;
@@ -164,6 +166,28 @@ namespace SqlServer
                     if (e.SqlState == "23505")   // reported in SqlClient's words, which the callers look for
                         throw new StandInException("Violation of " + (e.ConstraintName?.EndsWith("_pkey") == true ? "PRIMARY KEY" : "UNIQUE KEY") + " constraint '" + e.ConstraintName + "'. " + e.MessageText, e);
                     throw;
+                }
+            }
+        }
+
+        // SQL Server converts a text parameter to the type of its place, NULL to NULL and an empty
+        // one to 0 for a number: where a text parameter is NULL or empty, the server is asked the
+        // types of the places.
+        static void mTextToPlace(NpgsqlCommand c)
+        {
+            bool Open(NpgsqlParameter p) => p.NpgsqlDbType == NpgsqlDbType.Text && (p.Value is DBNull || "".Equals(p.Value));
+            if (!c.Parameters.Any(Open)) return;
+            using (var d = new NpgsqlCommand(c.CommandText, c.Connection, c.Transaction))
+            {
+                try { NpgsqlCommandBuilder.DeriveParameters(d); }
+                catch (PostgresException) { c.Transaction?.Rollback("tsql"); return; }   // no one type per place: as given
+                foreach (NpgsqlParameter t in d.Parameters)
+                {
+                    if (!c.Parameters.TryGetValue(t.ParameterName, out var p) || !Open(p)) continue;
+                    object zero = t.NpgsqlDbType == NpgsqlDbType.Smallint ? (short)0 : t.NpgsqlDbType == NpgsqlDbType.Integer ? 0 : t.NpgsqlDbType == NpgsqlDbType.Bigint ? 0L
+                        : t.NpgsqlDbType == NpgsqlDbType.Numeric ? 0m : t.NpgsqlDbType == NpgsqlDbType.Double ? 0d : t.NpgsqlDbType == NpgsqlDbType.Real ? (object)0f : null;
+                    if (p.Value is DBNull) p.NpgsqlDbType = t.NpgsqlDbType;
+                    else if (zero != null) { p.NpgsqlDbType = t.NpgsqlDbType; p.Value = zero; }
                 }
             }
         }
@@ -238,7 +262,18 @@ namespace SqlServer
     {
         readonly NpgsqlDataReader moInner;
         readonly Dictionary<string, string> moNames, moDeclared;
-        internal StandInReader(NpgsqlDataReader r, Dictionary<string, string> names, Dictionary<string, string> declared) { moInner = r; moNames = names; moDeclared = declared; }
+        NpgsqlTransaction moTx;
+        internal StandInReader(NpgsqlDataReader r, Dictionary<string, string> names, Dictionary<string, string> declared, NpgsqlTransaction tx) { moInner = r; moNames = names; moDeclared = declared; moTx = tx; }
+
+        // The savepoint the statement took inside a transaction ends with the reader.
+        void mEnd()
+        {
+            var tx = moTx;
+            moTx = null;
+            if (tx == null || tx.IsCompleted) return;
+            try { tx.Release("tsql"); }
+            catch (PostgresException) { tx.Rollback("tsql"); }   // the reading failed: the transaction goes on without it
+        }
 
         public override string GetName(int i) => moNames.TryGetValue(moInner.GetName(i), out var s) || (moDeclared != null && moDeclared.TryGetValue(moInner.GetName(i), out s)) ? s : moInner.GetName(i);
         public override int GetOrdinal(string name)
@@ -272,7 +307,7 @@ namespace SqlServer
         public override int RecordsAffected => moInner.RecordsAffected;
         public override bool Read() => moInner.Read();
         public override bool NextResult() => moInner.NextResult();
-        public override void Close() => moInner.Close();
+        public override void Close() { moInner.Close(); mEnd(); }
         public override object GetValue(int i) => moInner.GetValue(i);
         public override int GetValues(object[] values) => moInner.GetValues(values);
         public override bool IsDBNull(int i) => moInner.IsDBNull(i);
@@ -294,6 +329,6 @@ namespace SqlServer
         public override string GetString(int i) => Convert.ToString(GetValue(i), CultureInfo.InvariantCulture);
         public override long GetBytes(int i, long o, byte[] b, int bo, int l) => moInner.GetBytes(i, o, b, bo, l);
         public override long GetChars(int i, long o, char[] b, int bo, int l) => moInner.GetChars(i, o, b, bo, l);
-        protected override void Dispose(bool disposing) { if (disposing) moInner.Dispose(); }
+        protected override void Dispose(bool disposing) { if (disposing) { moInner.Dispose(); mEnd(); } }
     }
 }
