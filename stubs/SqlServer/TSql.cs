@@ -2,7 +2,8 @@
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
 // strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, @@IDENTITY, N'...', DELETE t, INSERT t, db..name,
-// UPDATE t ... FROM joins holding t, name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a).
+// UPDATE t ... FROM joins holding t, name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
+// IF EXISTS ... BEGIN ... END ELSE BEGIN ... END).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
 // becomes "name" to match.
 using System;
@@ -64,6 +65,21 @@ namespace SqlServer
                     if (i + 4 < nodes.Count && nodes[i + 4].S == ",") i++;
                 }
                 nodes = Subst(nodes.GetRange(i, nodes.Count - i), vars);
+            }
+            // IF EXISTS (q) BEGIN SELECT ... END ELSE BEGIN SELECT ... END (088 asks so whether a
+            // column exists): the rows of the branch that holds, as one SELECT.
+            if (nodes.Count > 4 && Is(nodes[0], "IF") && Is(nodes[1], "EXISTS") && nodes[2].K == 'g' && Is(nodes[3], "BEGIN"))
+            {
+                int e1 = nodes.FindIndex(4, n => Is(n, "END"));
+                if (e1 > 0 && e1 + 3 < nodes.Count && Is(nodes[e1 + 1], "ELSE") && Is(nodes[e1 + 2], "BEGIN") && Is(nodes[nodes.Count - 1], "END"))
+                {
+                    N W(string s) => new N { K = 'w', S = s };
+                    N G(List<N> k) => new N { K = 'g', Kids = k };
+                    N q = nodes[2];
+                    nodes = new List<N> { W("SELECT"), new N { K = 'o', S = "*" }, W("FROM"), G(nodes.GetRange(4, e1 - 4)), W("tsql_a"), W("WHERE"), W("EXISTS"), q,
+                        W("UNION"), W("ALL"), W("SELECT"), new N { K = 'o', S = "*" }, W("FROM"), G(nodes.GetRange(e1 + 3, nodes.Count - e1 - 4)), W("tsql_b"),
+                        W("WHERE"), W("NOT"), W("EXISTS"), q };
+                }
             }
             // UPDATE t SET ... FROM t INNER JOIN x ON c [WHERE w]: the rows of t itself, so
             // FROM x WHERE (c) [AND (w)].

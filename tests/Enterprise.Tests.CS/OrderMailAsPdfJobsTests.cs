@@ -37,6 +37,9 @@ public class OrderMailAsPdfJobsTests
     public void OrderGoesOutAsPdfWithACopyToItsRepresentative()
     {
         var oClientInfo = goSession();
+        // Outside a request the PDF is written under the session's document folder.
+        oClientInfo.sDocPath = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "om" + System.Guid.NewGuid().ToString("N"));
+        System.IO.Directory.CreateDirectory(System.IO.Path.Combine(oClientInfo.sDocPath, dorrador.Sys.Tools.StringFunctions.gsEncryptString(oClientInfo.oClientProperties.get_sCurrentDatabase(false))));
         Exec(oClientInfo, "DELETE FROM tdMailContents WHERE MailID IN (SELECT MailID FROM tdMailInfos WHERE FolderID=2900011)");
         Exec(oClientInfo, "DELETE FROM tdMailInfos WHERE FolderID=2900011");
         Exec(oClientInfo, "DELETE FROM tdMailFolderProperties WHERE MailFolderID=2900011");
@@ -89,6 +92,7 @@ public class OrderMailAsPdfJobsTests
         {
             oListener.Stop();
             GeneralProperties.gbSetGeneralProperty(oClientInfo, "SalesOrderMailToRepresentative", 0);
+            System.IO.Directory.Delete(oClientInfo.sDocPath, true);
         }
     }
 }

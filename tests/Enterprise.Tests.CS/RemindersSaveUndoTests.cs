@@ -47,5 +47,9 @@ public class RemindersSaveUndoTests
         Assert.True(Reminders.gbUndoReminders(oClientInfo, lBatchID, 0), oClientInfo.oErrors.sErrText());
         Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "ReminderLevel", "tdOpenItemsDebtMain", "OpenItemID=2300001"));
         Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "State", "tdReminderResults", "ReminderID=" + lReminderID));
+        // The batch goes again, so that the batch reports see only their own data.
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdReminderResultsPos WHERE ReminderID=" + lReminderID);
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdReminderResults WHERE ReminderID=" + lReminderID);
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdReminderBatches WHERE BatchID=" + lBatchID);
     }
 }
