@@ -1840,6 +1840,22 @@ CREATE TABLE IF NOT EXISTS tdWebShopProductDesc (ProductID integer, Language var
 ALTER TABLE tdWebShopProductDocuments ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS PosID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS Master integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Detail integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS ShopImage integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ebay integer NOT NULL DEFAULT 0;
+-- 097 (issue 27): a mail folder's place in the folder tree of its owner (MailFolder moves it on a
+-- new owner); the web portal's texts with their contents, documents and catalogs (WPTexts copies
+-- them to a copied text); who changed a document last and whose favourite it is (Documents).
+ALTER TABLE tdDocuments ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp;
+CREATE TABLE IF NOT EXISTS tdDocumentsUserSettings (DocumentID integer, UserInitials varchar(50), IsMyFavorit smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (DocumentID, UserInitials));
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS GroupTreeField varchar(100);
+CREATE TABLE IF NOT EXISTS tdMailFolderTrees (MailFolderID integer, Owner varchar(50), FolderTree varchar(255));
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, GroupTreeField) VALUES
+  ('MailFolderTrees', 9801, 'tdMailFolderTrees', 'MailFolderID', 1, 'FolderTree') ON CONFLICT DO NOTHING;
+ALTER TABLE tdMailFolders ADD COLUMN IF NOT EXISTS RemoveManuell smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdWPTexts (TextID integer PRIMARY KEY, TextDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdWPTextContents (TextID integer, LanguageID varchar(10), TextHeader varchar(255), TextShort text, TextLong text,
+  DirectCallName varchar(255), MetaDescription text, MetaKeywords text);
+CREATE TABLE IF NOT EXISTS tdWPTextDocuments (TextID integer, DocumentID integer, PosIndex integer NOT NULL DEFAULT 0, ShowImage smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWPTextCatalogTexts (TextID integer, CatalogName varchar(100));
 -- 074 FrontendApp.ASPStockInfo: a product's own warehouse and the stock flag of its type.
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Warehouse integer NOT NULL DEFAULT 0;
 INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock) VALUES (0, 'Lagerartikel', -1);
@@ -4387,6 +4403,20 @@ CREATE TABLE IF NOT EXISTS tdSCShopCurrencies (ShopID integer NOT NULL, CurrUnit
 CREATE TABLE IF NOT EXISTS tdSCShopTaxProducts (ShopID integer NOT NULL, TaxID integer NOT NULL, ShopValue varchar(50));
 CREATE TABLE IF NOT EXISTS tdSCShopCountries (ShopID integer NOT NULL, CountryID varchar(10), ShopValue varchar(50));
 CREATE TABLE IF NOT EXISTS tdSCAddressTitles (ShopID integer NOT NULL, AddressTitleID integer NOT NULL, ShopValue varchar(50));
+-- 097 (issue 27): the keys of the shop connector's mapping tables, which SCShops copies to a copied shop.
+ALTER TABLE tdSCDimensions ADD COLUMN IF NOT EXISTS ShopDimensionID integer;
+ALTER TABLE tdSCShopLanguages ADD COLUMN IF NOT EXISTS ShopLanguageID integer, ADD COLUMN IF NOT EXISTS ShopValue varchar(50);
+ALTER TABLE tdSCShopCountries ADD COLUMN IF NOT EXISTS ShopCountryID integer, ADD COLUMN IF NOT EXISTS B2CTemplateCustomerID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS B2BTemplateCustomerID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdSCShopTaxProducts ADD COLUMN IF NOT EXISTS ShopTaxProductID integer;
+ALTER TABLE tdSCShopCurrencies ADD COLUMN IF NOT EXISTS ShopCurrencyID integer;
+ALTER TABLE tdSCAddressTitles ADD COLUMN IF NOT EXISTS ConnectorAddressTitleID integer;
+CREATE TABLE IF NOT EXISTS tdSCShopPriceGroupsCustomers (ShopPriceGroupsCustomersID integer PRIMARY KEY, ShopID integer, PriceGroupName varchar(100), ShopValue varchar(50));
+CREATE TABLE IF NOT EXISTS tdSCShopOrderStates (ShopOrderStateID integer PRIMARY KEY, OrderStateID integer, ShopID integer, ShopValue varchar(50));
+CREATE TABLE IF NOT EXISTS tdSCShopUnits (ShopUnitID integer PRIMARY KEY, ShopID integer, UnitName varchar(50), ShopValue varchar(50));
+CREATE TABLE IF NOT EXISTS tdSCShopPaymentConditions (ShopPaymentConditionID integer PRIMARY KEY, ShopID integer, PaymentConditionID integer,
+  ShopValue varchar(50), CondIsPayed smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSCShopShipmentConditions (ShopShipmentConditionID integer PRIMARY KEY, ShopID integer, ShipmentCondName varchar(100), ShopValue varchar(50));
 ALTER TABLE tdSCShopLanguages ADD COLUMN IF NOT EXISTS ShopValue varchar(50);
 INSERT INTO tdSCShops (ShopID, ShopDesc, APIURL, APIUserName, APIPassword, ProductAssignmentField) VALUES
   (948, 'Shopware 6.4 (Test)', 'http://127.0.0.1/api/', 'SWIA-STAND-IN', 'stand-in-secret', 'ProductNumber'),
