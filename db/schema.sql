@@ -1827,6 +1827,8 @@ ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD 
 -- 100 (issue 27): the EAN numbers that a product's and a variant's save keep unique (CheckEAN).
 ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS EANNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdProductUnitVariants (VariantID integer, ProductID integer, Unit varchar(50), UnitEANNumber varchar(50));
+-- 100 (issue 27): a product's lock type (ProductValuation, product page 1).
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS LockTypes integer;
 -- 097 (issue 27): a dimension value's picture (copied with a copied dimension), the document texts
 -- with their languages (OrderTexts), the knowledge base entries (question and reply memo), the
 -- customers and products of the web shop (pages of the customer and product dialogs).
