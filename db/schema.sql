@@ -1827,8 +1827,19 @@ ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD 
 -- 100 (issue 27): the EAN numbers that a product's and a variant's save keep unique (CheckEAN).
 ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS EANNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdProductUnitVariants (VariantID integer, ProductID integer, Unit varchar(50), UnitEANNumber varchar(50));
--- 100 (issue 27): a product's lock type (ProductValuation, product page 1).
-ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS LockTypes integer;
+-- 100 (issue 27): a product's lock type (ProductValuation, product page 1) and memo text (copied
+-- with a copied product).
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS LockTypes integer, ADD COLUMN IF NOT EXISTS MemoText text;
+-- 100 (issue 27): the tables that a product copy (ProductMain) copies beside those made elsewhere:
+-- a set's parts, the customer discounts, the sales and purchase budgets of a product; the lock types.
+CREATE TABLE IF NOT EXISTS tdProductCombinations (MainProductID integer, SubProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 1);
+CREATE TABLE IF NOT EXISTS tdProductCustomerDiscounts (DiscountID integer PRIMARY KEY, ProductID integer, CustomerID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetSalesProducts (ProductID integer, DivisionNr integer NOT NULL DEFAULT 0, SalesPeriod integer, CombinationsMark integer NOT NULL DEFAULT 0,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetPurchaseProducts (ProductID integer, DivisionNr integer NOT NULL DEFAULT 0, PurchasePeriod integer,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductLockTypes (LockID integer PRIMARY KEY, LockDesc varchar(100), MovementExclusion varchar(255));
 -- 097 (issue 27): a dimension value's picture (copied with a copied dimension), the document texts
 -- with their languages (OrderTexts), the knowledge base entries (question and reply memo), the
 -- customers and products of the web shop (pages of the customer and product dialogs).

@@ -1032,7 +1032,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
 				sqlFields += "," + sPKField;
 				sqlValues += ",$RECORDID$";
 
-				sPKs = sProductField + ";" + sPKField;
+				sPKs = sProductField + "," + sPKField;
 				sVals = sqlValues;
 			}
 			else

@@ -215,4 +215,42 @@ public class SaveHooksTests
         Assert.Equal(1, glCount(oClientInfo, "tdProductUnits", "ProductID=2700401 AND Unit='Karton'"));
         Assert.Equal(0, glCount(oClientInfo, "tdProductUnits", "ProductID=2700402"));
     }
+
+    // 100 ProductMain, a product saved as the copy of another (txtOrigProductID): the copy takes
+    // the source's suppliers with their prices, its sales prices, price list rows, stock info and
+    // budgets under its own keys; the source keeps its own. (Its last step, the names of the
+    // copied descriptions, is an UPDATE ... FROM x JOIN target that the SQL stand-in does not
+    // take yet.)
+    [Fact(Skip = "waits for the stand-in's UPDATE t SET ... FROM x JOIN t form")]
+    public void ProductCopyTakesTheSourcesPricesSuppliersAndStockInfo()
+    {
+        var oClientInfo = goSession();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdProducts", "tdProductSupplierPrices", "tdProductCustomerPrices", "tdPriceListProducts", "tdProductCustomerDiscounts");
+        mTableDef("base/products/tableproducts.xml", "ProductNumber", "Name1", "BaseUnit", "RevenueBase#");
+        string sCopies = "(SELECT ProductID FROM tdProducts WHERE ProductNumber LIKE 'P27C-%')";
+        foreach (string sTable in new[] { "tdProductSuppliers", "tdProductSupplierPrices", "tdProductCustomerPrices", "tdPriceListProducts", "tdProductStockInfo", "tdBudgetSalesProducts", "tdProductDesc" })
+            DataMethods2.glDBDelete(oClientInfo, sTable, "ProductID IN " + sCopies);
+        DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductNumber LIKE 'P27C-%'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, RevenueBase) VALUES (2700501, 'P27C-1', 'Winkel', 'Stk', 5)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductSuppliers (ProductID, SupplierID, Price) VALUES (2700501, 2700590, 4)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductSupplierPrices (PriceID, SupplierID, ProductID, Quantity, Price) VALUES (2700501, 2700590, 2700501, 10, 3.5)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductCustomerPrices (PriceID, CustomerID, ProductID, Quantity, Price) VALUES (2700501, 2700591, 2700501, 1, 8.5)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPriceListProducts (PriceListID, ProductID, Quantity, Price, PriceID) VALUES (2700580, 2700501, 1, 9.9, 2700501)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductStockInfo (ProductID, DivisionNr, VariantID, CalcPurchasePrice, MainWarehouse) VALUES (2700501, 0, 0, 5, 1)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdBudgetSalesProducts (ProductID, DivisionNr, SalesPeriod, QuantityBudget) VALUES (2700501, 0, 202701, 100)");
+
+        var oCopy = goSave("BaseProducts", "", "<txtProductNumber>P27C-2</txtProductNumber><txtName1>Winkel Kopie</txtName1><cboBaseUnit>Stk</cboBaseUnit><cboRevenueBase>5</cboRevenueBase><txtOrigProductID>2700501</txtOrigProductID>");
+        oCopy.sCopySourceID = "2700501";
+        string sCopy = gsSaved(oClientInfo, oCopy);
+        string sNew = "ProductID=" + sCopy;
+        Assert.Equal(4m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdProductSuppliers", sNew + " AND SupplierID=2700590"));
+        Assert.Equal(3.5m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdProductSupplierPrices", sNew + " AND Quantity=10"));
+        Assert.NotEqual(2700501, DataMethods.glGetDBValue(oClientInfo, "PriceID", "tdProductSupplierPrices", sNew));
+        Assert.Equal(8.5m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdProductCustomerPrices", sNew + " AND CustomerID=2700591"));
+        Assert.Equal(9.9m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdPriceListProducts", sNew + " AND PriceListID=2700580"));
+        Assert.Equal(5m, DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", sNew + " AND DivisionNr=0"));
+        Assert.Equal(5m, DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProducts", sNew));
+        Assert.Equal(100m, DataMethods.gcGetDBValue(oClientInfo, "QuantityBudget", "tdBudgetSalesProducts", sNew));
+        Assert.Equal(1, glCount(oClientInfo, "tdProductSupplierPrices", "ProductID=2700501"));
+    }
 }
