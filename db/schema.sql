@@ -1836,10 +1836,45 @@ CREATE TABLE IF NOT EXISTS tdProductCombinations (MainProductID integer, SubProd
 CREATE TABLE IF NOT EXISTS tdProductCustomerDiscounts (DiscountID integer PRIMARY KEY, ProductID integer, CustomerID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdBudgetSalesProducts (ProductID integer, DivisionNr integer NOT NULL DEFAULT 0, SalesPeriod integer, CombinationsMark integer NOT NULL DEFAULT 0,
-  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdBudgetPurchaseProducts (ProductID integer, DivisionNr integer NOT NULL DEFAULT 0, PurchasePeriod integer,
   QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductLockTypes (LockID integer PRIMARY KEY, LockDesc varchar(100), MovementExclusion varchar(255));
+-- Issue 27, the other tables that these parts' SQL reads: 013/156 the prices, discounts and price
+-- settings of a product in a sales or purchase project (the variant price dialog); 156 a variant's
+-- stock notification; 155 the variants of purchase order positions; 151 external production
+-- orders (a supplier's warehouse stock); 153 the inventory of a stock reservation; 017/087 the
+-- country groups with their template customer; 090 the budgets of divisions; 094 the tax codes of a
+-- booking import template; 097 the attributes of a product catalog and a product group, the texts
+-- of a reminder level.
+CREATE TABLE IF NOT EXISTS tdProductProjects (ProductID integer, ProjectID integer, PriceDecimals integer NOT NULL DEFAULT 2, CurrUnit varchar(10));
+CREATE TABLE IF NOT EXISTS tdProductProjectPrices (PriceID integer PRIMARY KEY, ProductID integer, ProjectID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductProjectDiscounts (DiscountID integer PRIMARY KEY, ProductID integer, ProjectID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSupplierProjectProducts (ProductID integer, SupplierProjectID integer, PriceDecimals integer NOT NULL DEFAULT 2, CurrUnit varchar(10));
+CREATE TABLE IF NOT EXISTS tdSupplierProjectProductPrices (PriceID integer PRIMARY KEY, ProductID integer, SupplierProjectID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSupplierProjectProductDiscounts (DiscountID integer PRIMARY KEY, ProductID integer, SupplierProjectID integer,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductStockNotifications (ProductID integer, VariantID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0,
+  StockNotification numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVariants (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdExternalProductionOrders (OrderID integer PRIMARY KEY, PurchaseOrderID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdExternalProductionOrderPos (OrderPosID integer PRIMARY KEY, OrderID integer);
+CREATE TABLE IF NOT EXISTS tdStockReservationInventory (ReservationPosAssignID integer, InventoryID integer, WarehouseID integer, VariantID integer NOT NULL DEFAULT 0,
+  QuantityToAssigned numeric(19,4) NOT NULL DEFAULT 0, QuantityAssigned numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCountryGroups (CountryGroupName varchar(50) PRIMARY KEY, DefaultCustomer integer NOT NULL DEFAULT 0, WebshopDefault smallint NOT NULL DEFAULT 0);
+ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryGroup varchar(50);
+CREATE TABLE IF NOT EXISTS tdBudgetSalesDivisions (DivisionNr integer, SalesPeriod integer, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetPurchaseDivisions (DivisionNr integer, PurchasePeriod integer, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBookingImportTaxCodes (Code varchar(20), Description varchar(255), TaxKey varchar(20), DivisionNr integer NOT NULL DEFAULT 0,
+  BookingTemplateID integer);
+CREATE TABLE IF NOT EXISTS tdProductCatalogAttributes (CatalogID integer, AttributeName varchar(100));
+CREATE TABLE IF NOT EXISTS tdProductGroupAttributes (ProductGroup varchar(50), AttributeName varchar(100));
+CREATE TABLE IF NOT EXISTS tdReminderTexts (LevelID integer, LanguageID varchar(10), ReminderText text);
 -- 097 (issue 27): a dimension value's picture (copied with a copied dimension), the document texts
 -- with their languages (OrderTexts), the knowledge base entries (question and reply memo), the
 -- customers and products of the web shop (pages of the customer and product dialogs).

@@ -253,4 +253,36 @@ public class SaveHooksTests
         Assert.Equal(100m, DataMethods.gcGetDBValue(oClientInfo, "QuantityBudget", "tdBudgetSalesProducts", sNew));
         Assert.Equal(1, glCount(oClientInfo, "tdProductSupplierPrices", "ProductID=2700501"));
     }
+
+    // A copied record takes what hangs on its source: 097 ProductGroups a product group's
+    // attributes, 097 ReminderLevels a reminder level's texts (each after the save that makes it).
+    [Fact]
+    public void CopiedProductGroupAndReminderLevelTakeTheirSourcesAttributesAndTexts()
+    {
+        var oClientInfo = goSession();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdReminderLevels");
+        mTableDef("base/productgroups/table.xml", "ProductGroupName");
+        mTableDef("Accounting/Base/Reminder/TableReminderLevels.xml", "LevelNumber#", "ReminderCondition#");
+        DataMethods2.glDBDelete(oClientInfo, "tdProductGroupAttributes", "ProductGroup LIKE 'WG27%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdProductGroups", "ProductGroupName LIKE 'WG27%'");
+        DataMethods2.glDBDelete(oClientInfo, "tdReminderTexts", "LevelID IN (SELECT LevelID FROM tdReminderLevels WHERE ReminderCondition=2700002)");
+        DataMethods2.glDBDelete(oClientInfo, "tdReminderLevels", "ReminderCondition=2700002");
+        DataMethods2.glDBDelete(oClientInfo, "tdReminderConditions", "ConditionID=2700002");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdReminderConditions (ConditionID, MaxReminderLevel) VALUES (2700002, 3)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductGroups (ProductGroupName) VALUES ('WG27A')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductGroupAttributes (ProductGroup, AttributeName) VALUES ('WG27A', 'Farbe'), ('WG27A', 'Länge')");
+
+        var oGroup = goSave("ProductGroups", "", "<txtProductGroupName>WG27B</txtProductGroupName>");
+        oGroup.sCopySourceID = "WG27A";
+        gsSaved(oClientInfo, oGroup);
+        Assert.Equal(2, glCount(oClientInfo, "tdProductGroupAttributes", "ProductGroup='WG27B'"));
+
+        string Level(string sNumber) => "<txtLevelNumber>" + sNumber + "</txtLevelNumber><cboReminderCondition>2700002</cboReminderCondition>";
+        string sFirst = gsSaved(oClientInfo, goSave("ReminderLevels", "", Level("1")));
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdReminderTexts (LevelID, LanguageID, ReminderText) VALUES (" + sFirst + ", 'DE', 'Bitte zahlen Sie.')");
+        var oLevel = goSave("ReminderLevels", "", Level("2"));
+        oLevel.sCopySourceID = sFirst;
+        string sSecond = gsSaved(oClientInfo, oLevel);
+        Assert.Equal("Bitte zahlen Sie.", DataMethods.gsGetDBValue(oClientInfo, "ReminderText", "tdReminderTexts", "LevelID=" + sSecond));
+    }
 }
