@@ -2020,6 +2020,54 @@ ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD 
 -- 100 (issue 27): the EAN numbers that a product's and a variant's save keep unique (CheckEAN).
 ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS EANNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdProductUnitVariants (VariantID integer, ProductID integer, Unit varchar(50), UnitEANNumber varchar(50));
+-- 100 (issue 27): a product's lock type (ProductValuation, product page 1) and memo text (copied
+-- with a copied product).
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS LockTypes integer, ADD COLUMN IF NOT EXISTS MemoText text;
+-- 100 (issue 27): the tables that a product copy (ProductMain) copies beside those made elsewhere:
+-- a set's parts, the customer discounts, the sales and purchase budgets of a product; the lock types.
+CREATE TABLE IF NOT EXISTS tdProductCombinations (MainProductID integer, SubProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 1);
+CREATE TABLE IF NOT EXISTS tdProductCustomerDiscounts (DiscountID integer PRIMARY KEY, ProductID integer, CustomerID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetSalesProducts (ProductID integer, DivisionNr integer NOT NULL DEFAULT 0, SalesPeriod integer, CombinationsMark integer NOT NULL DEFAULT 0,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetPurchaseProducts (ProductID integer, DivisionNr integer NOT NULL DEFAULT 0, PurchasePeriod integer,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductLockTypes (LockID integer PRIMARY KEY, LockDesc varchar(100), MovementExclusion varchar(255));
+-- Issue 27, the other tables that these parts' SQL reads: 013/156 the prices, discounts and price
+-- settings of a product in a sales or purchase project (the variant price dialog); 156 a variant's
+-- stock notification; 155 the variants of purchase order positions; 151 external production
+-- orders (a supplier's warehouse stock); 153 the inventory of a stock reservation; 017/087 the
+-- country groups with their template customer; 090 the budgets of divisions; 094 the tax codes of a
+-- booking import template; 097 the attributes of a product catalog and a product group, the texts
+-- of a reminder level.
+CREATE TABLE IF NOT EXISTS tdProductProjects (ProductID integer, ProjectID integer, PriceDecimals integer NOT NULL DEFAULT 2, CurrUnit varchar(10));
+CREATE TABLE IF NOT EXISTS tdProductProjectPrices (PriceID integer PRIMARY KEY, ProductID integer, ProjectID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductProjectDiscounts (DiscountID integer PRIMARY KEY, ProductID integer, ProjectID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSupplierProjectProducts (ProductID integer, SupplierProjectID integer, PriceDecimals integer NOT NULL DEFAULT 2, CurrUnit varchar(10));
+CREATE TABLE IF NOT EXISTS tdSupplierProjectProductPrices (PriceID integer PRIMARY KEY, ProductID integer, SupplierProjectID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSupplierProjectProductDiscounts (DiscountID integer PRIMARY KEY, ProductID integer, SupplierProjectID integer,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductStockNotifications (ProductID integer, VariantID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0,
+  StockNotification numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVariants (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdExternalProductionOrders (OrderID integer PRIMARY KEY, PurchaseOrderID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdExternalProductionOrderPos (OrderPosID integer PRIMARY KEY, OrderID integer);
+CREATE TABLE IF NOT EXISTS tdStockReservationInventory (ReservationPosAssignID integer, InventoryID integer, WarehouseID integer, VariantID integer NOT NULL DEFAULT 0,
+  QuantityToAssigned numeric(19,4) NOT NULL DEFAULT 0, QuantityAssigned numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCountryGroups (CountryGroupName varchar(50) PRIMARY KEY, DefaultCustomer integer NOT NULL DEFAULT 0, WebshopDefault smallint NOT NULL DEFAULT 0);
+ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryGroup varchar(50);
+CREATE TABLE IF NOT EXISTS tdBudgetSalesDivisions (DivisionNr integer, SalesPeriod integer, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetPurchaseDivisions (DivisionNr integer, PurchasePeriod integer, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBookingImportTaxCodes (Code varchar(20), Description varchar(255), TaxKey varchar(20), DivisionNr integer NOT NULL DEFAULT 0,
+  BookingTemplateID integer);
+CREATE TABLE IF NOT EXISTS tdProductCatalogAttributes (CatalogID integer, AttributeName varchar(100));
+CREATE TABLE IF NOT EXISTS tdProductGroupAttributes (ProductGroup varchar(50), AttributeName varchar(100));
+CREATE TABLE IF NOT EXISTS tdReminderTexts (LevelID integer, LanguageID varchar(10), ReminderText text);
 -- 097 (issue 27): a dimension value's picture (copied with a copied dimension), the document texts
 -- with their languages (OrderTexts), the knowledge base entries (question and reply memo), the
 -- customers and products of the web shop (pages of the customer and product dialogs).
@@ -2033,6 +2081,22 @@ CREATE TABLE IF NOT EXISTS tdWebShopProductDesc (ProductID integer, Language var
 ALTER TABLE tdWebShopProductDocuments ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS PosID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS Master integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Detail integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS ShopImage integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ebay integer NOT NULL DEFAULT 0;
+-- 097 (issue 27): a mail folder's place in the folder tree of its owner (MailFolder moves it on a
+-- new owner); the web portal's texts with their contents, documents and catalogs (WPTexts copies
+-- them to a copied text); who changed a document last and whose favourite it is (Documents).
+ALTER TABLE tdDocuments ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp;
+CREATE TABLE IF NOT EXISTS tdDocumentsUserSettings (DocumentID integer, UserInitials varchar(50), IsMyFavorit smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (DocumentID, UserInitials));
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS GroupTreeField varchar(100);
+CREATE TABLE IF NOT EXISTS tdMailFolderTrees (MailFolderID integer, Owner varchar(50), FolderTree varchar(255));
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, GroupTreeField) VALUES
+  ('MailFolderTrees', 9801, 'tdMailFolderTrees', 'MailFolderID', 1, 'FolderTree') ON CONFLICT DO NOTHING;
+ALTER TABLE tdMailFolders ADD COLUMN IF NOT EXISTS RemoveManuell smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdWPTexts (TextID integer PRIMARY KEY, TextDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdWPTextContents (TextID integer, LanguageID varchar(10), TextHeader varchar(255), TextShort text, TextLong text,
+  DirectCallName varchar(255), MetaDescription text, MetaKeywords text);
+CREATE TABLE IF NOT EXISTS tdWPTextDocuments (TextID integer, DocumentID integer, PosIndex integer NOT NULL DEFAULT 0, ShowImage smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWPTextCatalogTexts (TextID integer, CatalogName varchar(100));
 -- 074 FrontendApp.ASPStockInfo: a product's own warehouse and the stock flag of its type.
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Warehouse integer NOT NULL DEFAULT 0;
 INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock) VALUES (0, 'Lagerartikel', -1);
@@ -4892,6 +4956,20 @@ CREATE TABLE IF NOT EXISTS tdSCShopCurrencies (ShopID integer NOT NULL, CurrUnit
 CREATE TABLE IF NOT EXISTS tdSCShopTaxProducts (ShopID integer NOT NULL, TaxID integer NOT NULL, ShopValue varchar(50));
 CREATE TABLE IF NOT EXISTS tdSCShopCountries (ShopID integer NOT NULL, CountryID varchar(10), ShopValue varchar(50));
 CREATE TABLE IF NOT EXISTS tdSCAddressTitles (ShopID integer NOT NULL, AddressTitleID integer NOT NULL, ShopValue varchar(50));
+-- 097 (issue 27): the keys of the shop connector's mapping tables, which SCShops copies to a copied shop.
+ALTER TABLE tdSCDimensions ADD COLUMN IF NOT EXISTS ShopDimensionID integer;
+ALTER TABLE tdSCShopLanguages ADD COLUMN IF NOT EXISTS ShopLanguageID integer, ADD COLUMN IF NOT EXISTS ShopValue varchar(50);
+ALTER TABLE tdSCShopCountries ADD COLUMN IF NOT EXISTS ShopCountryID integer, ADD COLUMN IF NOT EXISTS B2CTemplateCustomerID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS B2BTemplateCustomerID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdSCShopTaxProducts ADD COLUMN IF NOT EXISTS ShopTaxProductID integer;
+ALTER TABLE tdSCShopCurrencies ADD COLUMN IF NOT EXISTS ShopCurrencyID integer;
+ALTER TABLE tdSCAddressTitles ADD COLUMN IF NOT EXISTS ConnectorAddressTitleID integer;
+CREATE TABLE IF NOT EXISTS tdSCShopPriceGroupsCustomers (ShopPriceGroupsCustomersID integer PRIMARY KEY, ShopID integer, PriceGroupName varchar(100), ShopValue varchar(50));
+CREATE TABLE IF NOT EXISTS tdSCShopOrderStates (ShopOrderStateID integer PRIMARY KEY, OrderStateID integer, ShopID integer, ShopValue varchar(50));
+CREATE TABLE IF NOT EXISTS tdSCShopUnits (ShopUnitID integer PRIMARY KEY, ShopID integer, UnitName varchar(50), ShopValue varchar(50));
+CREATE TABLE IF NOT EXISTS tdSCShopPaymentConditions (ShopPaymentConditionID integer PRIMARY KEY, ShopID integer, PaymentConditionID integer,
+  ShopValue varchar(50), CondIsPayed smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSCShopShipmentConditions (ShopShipmentConditionID integer PRIMARY KEY, ShopID integer, ShipmentCondName varchar(100), ShopValue varchar(50));
 ALTER TABLE tdSCShopLanguages ADD COLUMN IF NOT EXISTS ShopValue varchar(50);
 INSERT INTO tdSCShops (ShopID, ShopDesc, APIURL, APIUserName, APIPassword, ProductAssignmentField) VALUES
   (948, 'Shopware 6.4 (Test)', 'http://127.0.0.1/api/', 'SWIA-STAND-IN', 'stand-in-secret', 'ProductNumber'),
