@@ -2057,7 +2057,8 @@ CREATE TABLE IF NOT EXISTS tdExternalProductionOrders (OrderID integer PRIMARY K
 CREATE TABLE IF NOT EXISTS tdExternalProductionOrderPos (OrderPosID integer PRIMARY KEY, OrderID integer);
 CREATE TABLE IF NOT EXISTS tdStockReservationInventory (ReservationPosAssignID integer, InventoryID integer, WarehouseID integer, VariantID integer NOT NULL DEFAULT 0,
   QuantityToAssigned numeric(19,4) NOT NULL DEFAULT 0, QuantityAssigned numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdCountryGroups (CountryGroupName varchar(50) PRIMARY KEY, DefaultCustomer integer NOT NULL DEFAULT 0, WebshopDefault smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCountryGroups (CountryGroupName varchar(50) PRIMARY KEY, DefaultCustomer integer NOT NULL DEFAULT 0, WebshopDefault smallint NOT NULL DEFAULT 0,
+  CountryGroupDesc varchar(255));
 ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryGroup varchar(50);
 CREATE TABLE IF NOT EXISTS tdBudgetSalesDivisions (DivisionNr integer, SalesPeriod integer, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0,
   QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
@@ -2088,7 +2089,6 @@ ALTER TABLE tdDocuments ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COL
 CREATE TABLE IF NOT EXISTS tdDocumentsUserSettings (DocumentID integer, UserInitials varchar(50), IsMyFavorit smallint NOT NULL DEFAULT 0,
   PRIMARY KEY (DocumentID, UserInitials));
 ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS GroupTreeField varchar(100);
-CREATE TABLE IF NOT EXISTS tdMailFolderTrees (MailFolderID integer, Owner varchar(50), FolderTree varchar(255));
 INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, GroupTreeField) VALUES
   ('MailFolderTrees', 9801, 'tdMailFolderTrees', 'MailFolderID', 1, 'FolderTree') ON CONFLICT DO NOTHING;
 ALTER TABLE tdMailFolders ADD COLUMN IF NOT EXISTS RemoveManuell smallint NOT NULL DEFAULT 0;
@@ -3781,8 +3781,6 @@ CREATE TABLE IF NOT EXISTS tdCMSShoppingCartPos (PosID integer PRIMARY KEY, Shop
   VariantID integer NOT NULL DEFAULT 0, Quantity numeric(18,4) NOT NULL DEFAULT 0, CompletePosInfo text);
 -- The cart's default customer (for a visitor without an account) comes from the country group of the
 -- delivery country, or from the group marked as the web shop's default.
-CREATE TABLE IF NOT EXISTS tdCountryGroups (CountryGroupName varchar(50) PRIMARY KEY, CountryGroupDesc varchar(255),
-  DefaultCustomer integer NOT NULL DEFAULT 0, WebshopDefault smallint NOT NULL DEFAULT 0);
 ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryGroup varchar(50);
 -- two products of the shop (issue 30's tries and tests: 3000001, 3000002)
 INSERT INTO tdProducts (ProductID, ProductNumber, Name1, ProductGroup, BaseUnit, SalesUnit, ProductType, Taxation) VALUES
