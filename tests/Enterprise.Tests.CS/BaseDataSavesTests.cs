@@ -132,6 +132,7 @@ public class BaseDataSavesTests
         mTableDef("accounting/impersonalaccounts/table.xml", "AccountNumber", "AccountDesc");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "Accounting_AccountDivisions", 0);
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "Accounting_CheckAccountNumberLength", 0);
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "Accounting_CheckAccountNumberLength", 0, oClientInfo.oClientProperties.lDivisionNr);
         DataMethods2.glDBDelete(oClientInfo, "tdImpersonalAccounts", "AccountNumber LIKE '27%'");
         string sFirst = gsSaved(oClientInfo, goSave("ImpersonalAccounts", "", "<txtAccountNumber>27001</txtAccountNumber><txtAccountDesc>Kasse 27</txtAccountDesc><chkDirectPosting>-1</chkDirectPosting>"));
         string sSecond = gsSaved(oClientInfo, goSave("ImpersonalAccounts", "", "<txtAccountNumber>27002</txtAccountNumber><txtAccountDesc>Bank 27</txtAccountDesc>"));

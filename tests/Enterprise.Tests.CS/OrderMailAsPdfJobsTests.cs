@@ -1,11 +1,14 @@
 using static TestSession;
+using System;
 using System.Collections.Concurrent;
+using System.IO;
 using System.Net;
 using System.Net.Sockets;
 using System.Threading.Tasks;
 using dorrador.Sys.Data;
 using dorrador.Sys.Email;
 using dorrador.Sys.Main;
+using dorrador.Sys.Tools;
 using Xunit;
 
 // Issue 29: 091's order mailed as PDF (glSendOrderAsMailWithPdf), reached through 114's
@@ -24,12 +27,16 @@ public class OrderMailAsPdfJobsTests
     static int mlRunBatch(ClientInfo oClientInfo, int lOrderID)
     {
         Exec(oClientInfo, "DELETE FROM tsClientSysLocks WHERE LockName='ServerProcess' AND LockObjectID='OrderMailing'");
+        // Outside a request the PDF is written under the session's document folder, which the test gives it.
+        oClientInfo.sDocPath = Path.Combine(Path.GetTempPath(), "om" + Guid.NewGuid().ToString("N"));
+        Directory.CreateDirectory(Path.Combine(oClientInfo.sDocPath, StringFunctions.gsEncryptString(oClientInfo.oClientProperties.get_sCurrentDatabase(false))));
         int lCount = 0;
         Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "OrderMailing", msParams(lOrderID), ref lCount), oClientInfo.oErrors.sErrText());
         bool bEnd = false;
         int lItem = 0;
         while (!bEnd) Assert.True(ServerProcess.gbProcessItems(oClientInfo, "OrderMailing", ref bEnd, ref lItem));
         Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, "OrderMailing", false));
+        Directory.Delete(oClientInfo.sDocPath, true);
         return ClientValues.glGetClientValue(oClientInfo, "OrderMailingLogBatchID");
     }
 

@@ -47,5 +47,6 @@ public class RemindersSaveUndoTests
         Assert.True(Reminders.gbUndoReminders(oClientInfo, lBatchID, 0), oClientInfo.oErrors.sErrText());
         Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "ReminderLevel", "tdOpenItemsDebtMain", "OpenItemID=2300001"));
         Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "State", "tdReminderResults", "ReminderID=" + lReminderID));
+        DataMethods2.glDBDelete(oClientInfo, "tdReminderBatches", "BatchID=" + lBatchID);
     }
 }

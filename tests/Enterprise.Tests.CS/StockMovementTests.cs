@@ -187,7 +187,7 @@ public class StockMovementTests
         Assert.Contains("<Unit>Stk</Unit>", sXml);
         Assert.Contains("<HasVariants>0</HasVariants>", sXml);
         Assert.Contains("<IsStock>-1</IsStock>", sXml);
-        Assert.Equal("", StockInfoProduct.gsXMLProductInfo(oClientInfo, new System.Web.HttpRequest("", "http://127.0.0.1/StockInfo.aspx", "ProductID=1")));
+        Assert.Equal("", StockInfoProduct.gsXMLProductInfo(oClientInfo, new System.Web.HttpRequest("", "http://127.0.0.1/StockInfo.aspx", "ProductID=2399999")));
     }
 
     [Fact]

@@ -11,6 +11,8 @@ Public Class CMSTransferTests
         Dim oClientInfo = goSession("wf00000000-0000-0000-0000-000000000001")
         ' The template folder (Template\CMS\...) lies under the application path.
         oClientInfo.sAppPath = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "CMSTransferTests")
+        ' The import copies the template's images under the session's document folder.
+        oClientInfo.sDocPath = System.IO.Path.Combine(oClientInfo.sAppPath, "Documents")
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCMSTransferMapping")
         ' The target group as the schema seeds it (an import merges the exported group into it).
         DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSSiteGroups SET SiteGroupDesc='Ziel', SiteGroupTree='1.332.' WHERE SiteGroupID=332")
