@@ -355,7 +355,7 @@ CREATE TABLE tdProducts (
   MainSupplier   integer NOT NULL DEFAULT 0,
   ManufacturerID integer NOT NULL DEFAULT 0
 );
-CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255));
+CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255), PriceGroup varchar(50));
 
 -- ---------------------------------------------------------------------------------------------
 -- Rows: the database, its administrator and one client session as a successful login leaves
@@ -810,9 +810,11 @@ ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CurrencyUnit varchar(10);
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS PriceType smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS TaxEUCountry varchar(10) NOT NULL DEFAULT '';
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0;
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS AddDiscount numeric(19,4) NOT NULL DEFAULT 0;
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS SalesUnit varchar(50);
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS SalesPriceUnit varchar(50);
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0;
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS PriceGroup varchar(50);
 CREATE TABLE IF NOT EXISTS tdTaxKeys (TaxKey integer PRIMARY KEY);
 ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS TaxGroup integer NOT NULL DEFAULT 0;
 ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS TaxEUCountry varchar(10) NOT NULL DEFAULT '';
@@ -846,6 +848,9 @@ INSERT INTO tdCustomers (CustomerID, CurrencyUnit, PriceType, Taxation) VALUES (
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, SalesUnit, Taxation) VALUES (9471, 'P-9471', 'Stk', 'Stk', 1);
 INSERT INTO tdProductCustomers (CustomerID, ProductID, PriceDecimals, CurrUnit) VALUES (9470, 9471, 2, 'EUR');
 INSERT INTO tdProductCustomerPrices (CustomerID, ProductID, Quantity, Price) VALUES (9470, 9471, 1, 10), (9470, 9471, 10, 8.5);
+-- A customer's discount on a product from a quantity on; a price list that gives no discounts.
+CREATE TABLE IF NOT EXISTS tdProductCustomerDiscounts (DiscountID integer PRIMARY KEY, CustomerID integer, ProductID integer,
+  VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- 091 BusinessTasks.Base.MailTools, 064 FrontendApp.ASPMailTools: mail folders (entity 9800)
@@ -1355,7 +1360,7 @@ ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CustomerNumber varchar(50), ADD
   ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS RepresentativeNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdCustomerGroups (CustomerGroupName varchar(50) PRIMARY KEY, CustomerGroupTree varchar(255));
-CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceListDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceListDesc varchar(100), NoDiscounts smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdDiscountLists (DiscountListID integer PRIMARY KEY, DiscountListDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY, ConditionDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
@@ -2149,10 +2154,16 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderTypes (OrderType integer PRIMARY KEY, Typ
   CheckSerialCharge smallint NOT NULL DEFAULT 0, CommissionType integer NOT NULL DEFAULT 0, DefaultWarehouse integer NOT NULL DEFAULT 0,
   PaymentConditions smallint NOT NULL DEFAULT 0, SaveVersions smallint NOT NULL DEFAULT 0,
   TransformOrderDefaultWarehouse smallint NOT NULL DEFAULT 0, CloseProjectPerProjectState smallint NOT NULL DEFAULT 0);
-INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, Fincancials, IsOffer, WarehouseStock) VALUES
-  (1, 'Angebot', 'AN', 'SalesOffer', 0, -1, 0), (2, 'Auftrag', 'AB', 'SalesOrder', 0, 0, 0),
-  (3, 'Lieferschein', 'LS', 'SalesDelivery', 0, 0, -1), (4, 'Rechnung', 'RE', 'SalesInvoice', 1, 0, 0)
+-- The document chain quote -> order -> delivery -> invoice: the order books the ordered quantity
+-- (State1), the delivery takes what is ordered and books it delivered (State2), the invoice takes
+-- what is delivered and books it invoiced (State3). An invoice's Fincancials is negative (a customer's
+-- debt); a positive value is a credit (the open item and the ZUGFeRD amounts are negated).
+INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, Fincancials, IsOffer, WarehouseStock, StateInput, StateOutput) VALUES
+  (1, 'Angebot', 'AN', 'SalesOffer', 0, -1, 0, 0, 0), (2, 'Auftrag', 'AB', 'SalesOrder', 0, 0, 0, 0, 1),
+  (3, 'Lieferschein', 'LS', 'SalesDelivery', 0, 0, -1, 1, 2), (4, 'Rechnung', 'RE', 'SalesInvoice', -1, 0, 0, 2, 4)
   ON CONFLICT (OrderType) DO NOTHING;
+-- 147's discount of a position (gbSetProduct): the division's discount list.
+ALTER TABLE tdDivisions ADD COLUMN IF NOT EXISTS DiscountListID integer NOT NULL DEFAULT 0;
 ALTER TABLE tdSalesOrderTypes ADD COLUMN IF NOT EXISTS ShowDeliveryDate smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS OrderPriceList integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS OrderDiscountList integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdOrderTextDefaults (OrderType integer, IsSales smallint NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0,
@@ -2298,6 +2309,8 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderAddresses (OrderID integer PRIMARY KEY, S
 CREATE TABLE IF NOT EXISTS tdSalesOrderAdditionalAddresses (OrderID integer, AddressType integer, AddressID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdAttributesAssignment (EntityID integer, RecordID integer, AttributeID integer, AttributeValue varchar(255));
 ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PosNumber varchar(20);
+-- Whether a position takes discounts, kept for its follow-up documents (147's discount stays).
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS GetsDiscount smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosCommissions (CommissionID integer PRIMARY KEY, OrderID integer, OrderPosID integer, RepresentativeID integer NOT NULL DEFAULT 0,
   CommissionPercent numeric(19,4) NOT NULL DEFAULT 0, CommissionAmount numeric(19,4) NOT NULL DEFAULT 0, PaymentSum numeric(19,4) NOT NULL DEFAULT 0,
   CustomerPaymentRate numeric(19,4) NOT NULL DEFAULT 0, PaymentBatchID integer NOT NULL DEFAULT 0);
@@ -2633,6 +2646,11 @@ ALTER TABLE tdCollectionTypes ADD COLUMN IF NOT EXISTS CollectionTypeDesc varcha
   ADD COLUMN IF NOT EXISTS PaymentSystem varchar(50), ADD COLUMN IF NOT EXISTS HasBankAccount smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS Department varchar(100);
 ALTER TABLE tdBankData ADD COLUMN IF NOT EXISTS Bank varchar(100), ADD COLUMN IF NOT EXISTS BankNumber varchar(20), ADD COLUMN IF NOT EXISTS BankAccountNumber varchar(50);
+-- The export that the print (066) embeds and the order mail (091) attaches: the order types that
+-- carry it, the customer's profile (AddZugferd) and XML attachment setting.
+ALTER TABLE tdSalesOrderTypes ADD COLUMN IF NOT EXISTS AddZugferd smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddXInvoice smallint NOT NULL DEFAULT 0;
+UPDATE tdSalesOrderTypes SET AddZugferd = -1, AddXInvoice = -1 WHERE OrderType = 4;
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS AddZugferd integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS XInvoiceAddAttachments integer NOT NULL DEFAULT 0;
 
 -- ---------------------------------------------------------------------------------------------
 -- 059 BusinessTasks.Accounting.AccountingYearClose: the year close's sessions, its state and
@@ -3276,7 +3294,7 @@ CREATE TABLE IF NOT EXISTS tdSCLogging (LogID serial PRIMARY KEY, ShopID integer
   SalesOrderRef varchar(50), LogMessage text);
 CREATE TABLE IF NOT EXISTS tdPriceListProducts (PriceListID integer NOT NULL, ProductID integer NOT NULL, VariantID integer NOT NULL DEFAULT 0,
   Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdManufacturers (ManufacturerID integer PRIMARY KEY, ManufacturerKey varchar(50), ManufacturerName varchar(100), Homepage varchar(255));
+CREATE TABLE IF NOT EXISTS tdManufacturers (ManufacturerID integer PRIMARY KEY, ManufacturerKey varchar(50), ManufacturerName varchar(100), Homepage varchar(255), PriceGroup varchar(50));
 CREATE TABLE IF NOT EXISTS tdUnits (UnitName varchar(20) PRIMARY KEY, UnitDesc varchar(100));
 ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS WebDescription text;
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS ReferenceConnectorOrderID integer NOT NULL DEFAULT 0;
@@ -3367,7 +3385,7 @@ CREATE TABLE IF NOT EXISTS tdCollectiveDeliveryBatchResults (BatchID integer, Or
 -- A delivery note books the delivered quantity (State2) of its main positions; the collective
 -- invoice takes what is delivered and not yet invoiced (State2 in, State3 out).
 INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, Fincancials, StateInput, StateOutput)
-  VALUES (12, 'Sammelrechnung', 'SR', 'SalesInvoice', 1, 2, 4) ON CONFLICT (OrderType) DO NOTHING;
+  VALUES (12, 'Sammelrechnung', 'SR', 'SalesInvoice', -1, 2, 4) ON CONFLICT (OrderType) DO NOTHING;
 UPDATE tdSalesOrderTypes SET StateOutput = 2 WHERE OrderType = 3;
 ALTER TABLE tdOrderTypeContacts ADD COLUMN IF NOT EXISTS DeleteContact smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TransferContact smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdSalesOrderTypeTypes (TypeOut integer, TypeIn integer, QuantityMult integer NOT NULL DEFAULT 1);
@@ -3483,7 +3501,7 @@ INSERT INTO tdPOSPointOfSales (PointOfSaleID, PointOfSaleDesc, UserAccount, POSD
   VALUES (9460, 'Kasse 1', 'ADM', 9470, -1) ON CONFLICT DO NOTHING;
 INSERT INTO tdPOSPointOfSaleCurrencies (PointOfSaleID, CurrUnit, ImpersonalAccountPOS) VALUES (9460, 'EUR', 1600) ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, Fincancials)
-  VALUES (20, 'Kassenbeleg', 'KB', 'SalesInvoice', 1) ON CONFLICT (OrderType) DO NOTHING;
+  VALUES (20, 'Kassenbeleg', 'KB', 'SalesInvoice', -1) ON CONFLICT (OrderType) DO NOTHING;
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS POSPointOfSaleID integer NOT NULL DEFAULT 0;
 
 -- ---------------------------------------------------------------------------------------------

@@ -420,7 +420,7 @@ ClientInfo, sServerPrintFilePath As String, lCopyCount As Integer, sPrinterPath 
                                 Else
                                     lSchema = lZugferdProfile
                                 End If
-                                oPDF.AddZUGFeRDContent(CallByName(CreateObject("dorrador.BusinessTasks.Sales.OrderTools", "dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRDExport"), "gsGetZUGFeRDContent", CallType.Method, oClientInfo, lOrderID, wfEnumOrderType.Sales, lSchema), lSchema)
+                                oPDF.AddZUGFeRDContent(CallByName(CreateObject("dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1", "dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1.ZUGFeRDExport"), "gsGetZUGFeRDContent", CallType.Method, oClientInfo, lOrderID, wfEnumOrderType.Sales, lSchema), lSchema)
 
                             End If
                         End If

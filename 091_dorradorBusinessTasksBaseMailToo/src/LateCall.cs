@@ -17,7 +17,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 		internal const string sCRMMarketingAssembly = "dorrador.BusinessTasks.Sales.Orders";
 		internal const string sPrint = "dorrador.FrontendApp.Print";
 		internal const string sAspReports = "dorrador.FrontendSystem.AspReports";
-		internal const string sOrderTools = "dorrador.BusinessTasks.Sales.OrderTools";
+		internal const string sOrderTools = "dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1";
 
 		internal static object goStatic(string sAssembly, string sType, string sMethod, params object[] aArgs)
 		{

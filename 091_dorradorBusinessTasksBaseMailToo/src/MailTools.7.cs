@@ -485,7 +485,7 @@ namespace dorrador.BusinessTasks.Base.MailTools {
 					// property. Only -1 makes the XML include attachments.
 					if(lAddAttachments == 0) lAddAttachments = GeneralProperties.glGetGeneralProperty(oClientInfo, "XInvoice_AddAttachments");
 
-					String sZUGFeRDPDFContent = (string)LateCall.goStatic(LateCall.sOrderTools, LateCall.sOrderTools + ".ZUGFeRDExport", "gsGetZUGFeRDContent", oClientInfo, lOrderID, LateCall.goEnum(LateCall.sOrderTools, LateCall.sOrderTools + ".ZUGFeRDEnums+wfOrderType", "wfOrderTypeInvoice"), lLevelcode, lAddAttachments == -1);
+					String sZUGFeRDPDFContent = (string)LateCall.goStatic(LateCall.sOrderTools, LateCall.sOrderTools + ".ZUGFeRDExport", "gsGetZUGFeRDContent", oClientInfo, lOrderID, LateCall.goEnum(LateCall.sOrderTools, LateCall.sOrderTools + ".ZUGFeRDEnums+wfOrderType", "Sales"), lLevelcode, lAddAttachments == -1);
 
 					if(sZUGFeRDPDFContent.bIsNotNullOrEmpty()) {
 						// gefunden -> Einfügen in die Mail ...

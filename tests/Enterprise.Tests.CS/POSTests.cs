@@ -38,8 +38,8 @@ public class POSTests
         bool bListed = false;
         for (int lPage = 1; lPage <= lPages; lPage++)
             for (var rs = oRpt.grsGetRptBody(oClientInfo, sParams, lPage); !rs.EOF; rs.MoveNext())
-                // An order type with Fincancials above 0 (an invoice) is listed with its sign turned.
-                if (rs["hiddenRecordID"].lValue == oOrder.lOrderID) bListed = rs["Gross"].cValue == -oOrder.oMember["OrderSumGross", 0m];
+                // A receipt (Fincancials below 0, an invoice) is listed with its gross; a credit's sign is turned.
+                if (rs["hiddenRecordID"].lValue == oOrder.lOrderID) bListed = rs["Gross"].cValue == oOrder.oMember["OrderSumGross", 0m];
         Assert.True(bListed);
     }
 }
