@@ -2136,6 +2136,15 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderContractCancel (CancelID integer PRIMARY 
   CancelIntervalls integer NOT NULL DEFAULT 0, CancelRangeTyp integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSalesOrderContracts (ContractID integer PRIMARY KEY, Active smallint NOT NULL DEFAULT -1, IsCanceled smallint NOT NULL DEFAULT 0,
   CancelID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, NextCancelDate timestamp);
+-- The contract run (its orders per period), the next cancel dates, the contracts' sales values,
+-- the correction wizard and the price change, each a server process.
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('SalesContracts', 'dorrador.BusinessTasks.Sales.Contracts', 'dorrador.BusinessTasks.Sales.Contracts.Contracts', 50),
+  ('SalesContractsNextCancelDates', 'dorrador.BusinessTasks.Sales.Contracts', 'dorrador.BusinessTasks.Sales.Contracts.NextCancelDates', 50),
+  ('SalesContractsSalesValues', 'dorrador.BusinessTasks.Sales.Contracts', 'dorrador.BusinessTasks.Sales.Contracts.SalesValues', 50),
+  ('SalesContractsCorrectionWizard', 'dorrador.BusinessTasks.Sales.Contracts', 'dorrador.BusinessTasks.Sales.Contracts.CorrectionWizardProcess', 50),
+  ('SalesContractsPriceChange', 'dorrador.BusinessTasks.Sales.Contracts', 'dorrador.BusinessTasks.Sales.Contracts.ServerProcessPriceChange', 50)
+  ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 144 BusinessTasks.Sales.Orders (with 151 stock sessions, 153 reservations, 104 CRM marketing,
@@ -2312,6 +2321,7 @@ ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PosNumber varchar(20);
 -- Whether a position takes discounts, kept for its follow-up documents (147's discount stays).
 ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS GetsDiscount smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosCommissions (CommissionID integer PRIMARY KEY, OrderID integer, OrderPosID integer, RepresentativeID integer NOT NULL DEFAULT 0,
+  Representative integer NOT NULL DEFAULT 0,
   CommissionPercent numeric(19,4) NOT NULL DEFAULT 0, CommissionAmount numeric(19,4) NOT NULL DEFAULT 0, PaymentSum numeric(19,4) NOT NULL DEFAULT 0,
   CustomerPaymentRate numeric(19,4) NOT NULL DEFAULT 0, PaymentBatchID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosCombinations (OrderPosCombID integer PRIMARY KEY, OrderID integer, OrderPosID integer, ProductID integer,
@@ -2376,6 +2386,15 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
   ('CouponCreateProcess', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Sales.Coupons.CreateProcess', 50),
   ('CheckPayments', 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CheckPayments', 50)
   ON CONFLICT DO NOTHING;
+-- A sales order's save and delete (144 raises SalesOrder/Save and /Delete): 045 books the coupons
+-- sold and redeemed on its positions, 046 recalculates the commission factors of its representatives.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('SalesOrder', 'Save', 1, 2, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Sales.Coupons.EventSalesOrderSave'),
+  ('SalesOrder', 'Delete', 1, 2, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Sales.Coupons.EventSalesOrderDelete'),
+  ('SalesOrder', 'Save', 1, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents'),
+  ('SalesOrder', 'Save', 2, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents'),
+  ('SalesOrder', 'Delete', 1, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents'),
+  ('SalesOrder', 'Delete', 2, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents');
 -- 006 WebPortal.Shop: the shop's data-source handlers (before-events of the portal's data sources).
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('WebPortal', 'DataSourceClause', 1, 6, 4, 'dorrador.FrontendApp.WebPortal.Shop', 'dorrador.FrontendApp.WebPortal.Shop.DataSourceEvent'),
@@ -2541,6 +2560,14 @@ INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (10311, 'P-10
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS PPSVariantMatching smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS NoPPSSubOrderCreating smallint NOT NULL DEFAULT 0;
+-- The calculation of a production order's costs by its proposal's scheme; the batch runs that
+-- calculate bills of materials and products' purchase prices.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('ProductionOrder', 'CalcProductionOrderCosts', 1, 1, 4, 'dorrador.BusinessTasks.Calculation.Calculation', 'dorrador.BusinessTasks.Calculation.Calculation.CalculationEvents');
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('ComponentBatchCalc', 'dorrador.BusinessTasks.Calculation.Calculation', 'dorrador.BusinessTasks.Calculation.Calculation.ComponentBatchCalc', 50),
+  ('ProductEKBatchCalc', 'dorrador.BusinessTasks.Calculation.Calculation', 'dorrador.BusinessTasks.Calculation.Calculation.ProductEKBatchCalc', 50)
+  ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 107 BusinessTasks.HRMEmployeeAbsences: absence types, the vacation row per employee and year,
@@ -2999,6 +3026,14 @@ ALTER TABLE tdPPSOrderPositions ADD COLUMN IF NOT EXISTS ComponentPosID integer 
 ALTER TABLE tdWarehouseTypes ADD COLUMN IF NOT EXISTS UseDispo smallint NOT NULL DEFAULT 0;
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES ('CalculatePPSOrderImmediatelySize',
   'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessCalculatePPSOrderImmediatelySize', 50) ON CONFLICT DO NOTHING;
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CommissionBatchStockBooking', 'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessCommissionBatchStockBooking', 50),
+  ('PPSComponentUpdate', 'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessComponentUpdate', 50),
+  ('CreateNewCommissionBatch', 'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessCreateNewCommissionBatch', 50),
+  ('RePlanWorkingTimeSlots', 'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessRePlanWorkingTimeSlots', 50),
+  ('RefreshConfirmedTimes', 'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessRefreshConfirmedTimes', 50),
+  ('CreateResourceWorkloadStats', 'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessCreateResourceWorkloadStats', 50)
+  ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, ProductType, Stock) VALUES (11711, 'P-11711', 'Stk', 0, 10) ON CONFLICT DO NOTHING;
 INSERT INTO tdProductStockInfo (ProductID, VariantID, DivisionNr, Stock) VALUES (11711, 0, 0, 10) ON CONFLICT DO NOTHING;
 INSERT INTO tdPPSOrders (PPSOrderID, PPSOrderNumber, ProductID, OrderQuantity) VALUES (11701, 'PA-11701', 11712, 10) ON CONFLICT DO NOTHING;
@@ -3328,6 +3363,15 @@ ALTER TABLE tdPriceListProducts ADD COLUMN IF NOT EXISTS PriceID integer;
 CREATE TABLE IF NOT EXISTS tdDiscountListProducts (DiscountID integer PRIMARY KEY, DiscountListID integer, ProductID integer,
   VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0);
 INSERT INTO tdPriceLists (PriceListID, PriceListDesc) VALUES (9720, 'Preisliste 9720') ON CONFLICT DO NOTHING;
+-- 072: the prepayment text of a final invoice when its order is loaded for printing (066) or for
+-- a SmartReport (071); the representative and commission group dialogs' saves recalculate the
+-- commission factors.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('wfSysPrintVarTools.DataFunctions', 'LoadSalesOrder', 2, 1, 4, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.EventPrintLoadSalesOrder'),
+  ('SmartReport_BusinessObject', 'ReadSalesOrder', 2, 1, 4, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.EventPrintLoadSalesOrder');
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('BaseRepresentatives', 0, 1, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.CommissionBase'),
+  ('BaseCommissionGroups', 0, 1, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.CommissionBase');
 INSERT INTO tdDiscountLists (DiscountListID, DiscountListDesc) VALUES (9720, 'Rabattliste 9720') ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (9720, 'P-9720', 'Stk') ON CONFLICT DO NOTHING;
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
@@ -3751,6 +3795,13 @@ INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ComponentPosTypeID, Ref
   (938401, 9384, 2, 9382, 1, 2, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, StateOutput) VALUES (9381, 'Fertigungsauftrag', 1) ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesOrderPos (OrderPosID, ProductID) VALUES (938401, 9384) ON CONFLICT DO NOTHING;
+-- A saved sales order gets, links or flags its positions' production orders; a deleted order or
+-- position deletes its untouched ones; a production state in use is not deleted.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('SalesOrder', 'Save', 2, 4, 4, 'dorrador.BusinessTasks.Manufacturing.ProductionOrders', 'dorrador.BusinessTasks.Manufacturing.ProductionOrders.ProductionOrderEvents'),
+  ('SalesOrder', 'Delete', 1, 4, 4, 'dorrador.BusinessTasks.Manufacturing.ProductionOrders', 'dorrador.BusinessTasks.Manufacturing.ProductionOrders.ProductionOrderEvents'),
+  ('SalesOrderPos', 'Delete', 1, 4, 4, 'dorrador.BusinessTasks.Manufacturing.ProductionOrders', 'dorrador.BusinessTasks.Manufacturing.ProductionOrders.ProductionOrderEvents'),
+  ('ProductionStates', 'Delete', 2, 1, 3, 'dorrador.BusinessTasks.Manufacturing.ProductionOrders', 'dorrador.BusinessTasks.Manufacturing.ProductionOrders.ProductionStateEvents');
 -- A confirmation state of material positions (quantities reported on them).
 INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, IsPosState, IsConfirm) VALUES (9385, 'Material bestätigt', 3, 2, -1, -1) ON CONFLICT DO NOTHING;
 -- The plan costs of an order: material 9382 costs 2.50 a piece (cost type 9381, per unit).
