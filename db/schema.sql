@@ -2872,7 +2872,7 @@ CREATE TABLE IF NOT EXISTS tdProductionOrders (ProductionOrderID integer PRIMARY
   SalesOrderPosID integer NOT NULL DEFAULT 0, ComponentUnit varchar(50), BaseUnit varchar(50), CreationDate timestamp, CreationUser varchar(50),
   DivisionNr integer NOT NULL DEFAULT 0, StateSet smallint NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp,
   StockSessionID integer NOT NULL DEFAULT 0, IsDateSimulation smallint NOT NULL DEFAULT 0, IsClosed smallint NOT NULL DEFAULT 0,
-  IsFinalized smallint NOT NULL DEFAULT 0);
+  IsFinalized smallint NOT NULL DEFAULT 0, CombinedOrderID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderStates (ProductionOrderStateID integer PRIMARY KEY, ProductionOrderID integer, StateID integer,
   Quantity numeric(19,4) NOT NULL DEFAULT 0, StateDate timestamp, CalcPrice numeric(19,4) NOT NULL DEFAULT 0, ParentStateID integer NOT NULL DEFAULT 0,
   ParentPOPosStateID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, ScrapQuantity numeric(19,4) NOT NULL DEFAULT 0,
@@ -3273,6 +3273,9 @@ ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS BaseUnit varchar(50);
 -- What the delete of a sales order checks first: the number range's delete rule, a linked time billing.
 ALTER TABLE tdOrderNumberRanges ADD COLUMN IF NOT EXISTS DeleteOrderMethod integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdHRMOrders (OrderID integer);
+-- The journal of deleted orders' numbers.
+CREATE TABLE IF NOT EXISTS tdOrderDeleteJournal (DeleteID integer PRIMARY KEY, NumberRange varchar(50), OrderNumber varchar(50), UserName varchar(50),
+  DeleteDate timestamp, OrderTypeDesc varchar(100), CustomerNumber varchar(50), Matchcode varchar(100), OrderSumGross numeric(19,4) NOT NULL DEFAULT 0);
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('SalesOrder', 'Save', 1, 1, 4, 'dorrador.BusinessTasks.Sales.BlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders.SaveSalesOrder'),
   ('SalesOrder', 'Save', 2, 1, 4, 'dorrador.BusinessTasks.Sales.BlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders.SaveSalesOrder'),
@@ -3802,6 +3805,32 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('SalesOrder', 'Delete', 1, 4, 4, 'dorrador.BusinessTasks.Manufacturing.ProductionOrders', 'dorrador.BusinessTasks.Manufacturing.ProductionOrders.ProductionOrderEvents'),
   ('SalesOrderPos', 'Delete', 1, 4, 4, 'dorrador.BusinessTasks.Manufacturing.ProductionOrders', 'dorrador.BusinessTasks.Manufacturing.ProductionOrders.ProductionOrderEvents'),
   ('ProductionStates', 'Delete', 2, 1, 3, 'dorrador.BusinessTasks.Manufacturing.ProductionOrders', 'dorrador.BusinessTasks.Manufacturing.ProductionOrders.ProductionStateEvents');
+-- What the delete of a production order clears: its positions' times and costs (and those of
+-- their states), the serial/charge links between orders, its work plan with positions and times.
+CREATE TABLE IF NOT EXISTS tdProductionOrderPositionTimes (OrderPosTimeID integer PRIMARY KEY, ProductionOrderPosID integer NOT NULL DEFAULT 0,
+  BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0, TimeValue numeric(19,4) NOT NULL DEFAULT 0, WagePerTime numeric(19,4) NOT NULL DEFAULT 0,
+  WageTimeUnit varchar(20), CostTypeID integer NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0, IsResourceTime smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderPositionCosts (OrderPosCostID integer PRIMARY KEY, ProductionOrderPosID integer NOT NULL DEFAULT 0,
+  CostTypeID integer NOT NULL DEFAULT 0, CostValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateTimes (POPosStateTimeID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
+  PosTimeID integer NOT NULL DEFAULT 0, TimeValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateCosts (POPosStateCostID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
+  CostTypeID integer NOT NULL DEFAULT 0, CostValue numeric(19,4) NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0,
+  IsResourceCost smallint NOT NULL DEFAULT 0, IsTimeCost smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderSerialChargeReferences (SourceProductionOrderID integer NOT NULL DEFAULT 0, TargetProductionOrderID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWorkPlans (WorkPlanID integer PRIMARY KEY, ProductionOrderID integer NOT NULL DEFAULT 0, Description varchar(255),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWorkPlanPositions (WorkPlanPosID integer PRIMARY KEY, WorkPlanID integer NOT NULL DEFAULT 0,
+  ProductionOrderPosID integer NOT NULL DEFAULT 0, ResourcePlanID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWorkPlanPositionTimes (WorkPlanPosID integer NOT NULL DEFAULT 0, TimeValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderPosSerialNumbers (OrderID integer NOT NULL DEFAULT 0, OrderPosID integer NOT NULL DEFAULT 0,
+  SerialNumber varchar(100));
+CREATE TABLE IF NOT EXISTS tdProductionOrderPosCharges (OrderPosChargeID integer PRIMARY KEY, OrderID integer NOT NULL DEFAULT 0,
+  OrderPosID integer NOT NULL DEFAULT 0, ChargeNumber varchar(100), Quantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionProposalPositions (ProposalPosID integer PRIMARY KEY, ProposalID integer NOT NULL DEFAULT 0,
+  ComponentPosID integer NOT NULL DEFAULT 0, CreateProductionOrder smallint NOT NULL DEFAULT -1);
+CREATE TABLE IF NOT EXISTS tdProductionProposalStates (ProposalID integer NOT NULL DEFAULT 0, StateID integer NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, ReferenceID integer NOT NULL DEFAULT 0, ReferencePosID integer NOT NULL DEFAULT 0);
 -- A confirmation state of material positions (quantities reported on them).
 INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, IsPosState, IsConfirm) VALUES (9385, 'Material bestätigt', 3, 2, -1, -1) ON CONFLICT DO NOTHING;
 -- The plan costs of an order: material 9382 costs 2.50 a piece (cost type 9381, per unit).

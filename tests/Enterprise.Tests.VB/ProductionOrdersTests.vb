@@ -11,7 +11,7 @@ Public Class ProductionOrdersTests
     Private Const sClientID As String = "wf00000000-0000-0000-0000-000000000001"
 
     ' The table definitions that the order and position saves read under the application path.
-    Private Shared Function gsAppPath() As String
+    Friend Shared Function gsAppPath() As String
         Dim sPath = Path.Combine(Path.GetTempPath(), "ProductionOrdersTests")
         Dim sDir = Path.Combine(sPath, "ie50", "manufacturing", "basedata", "ProductionOrders")
         Directory.CreateDirectory(sDir)
