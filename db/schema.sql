@@ -2059,13 +2059,15 @@ INSERT INTO tsTempPPSScheduling (UserInitials, PPSJournalID, PPSOrderPosID, Time
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS CurrencyUnit varchar(10),
   ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MinOrderValue numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderTypes (OrderType integer PRIMARY KEY, TypeDesc varchar(100), MenuPosition integer NOT NULL DEFAULT 0,
-  Edition integer NOT NULL DEFAULT 0, WarehouseStock integer NOT NULL DEFAULT 0, IsBlanketOrder smallint NOT NULL DEFAULT 0);
+  Edition integer NOT NULL DEFAULT 0, WarehouseStock integer NOT NULL DEFAULT 0, IsBlanketOrder smallint NOT NULL DEFAULT 0,
+  StateInput integer NOT NULL DEFAULT 0, StateOutput integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrders (OrderID integer PRIMARY KEY, OrderNumber varchar(50), OrderType integer NOT NULL DEFAULT 0, OrderTypeDesc varchar(100),
   SupplierID integer NOT NULL DEFAULT 0, SupplierNumber varchar(50), Matchcode varchar(100), Taxation integer NOT NULL DEFAULT 0, CurrUnit varchar(10),
   CurrRate numeric(19,8) NOT NULL DEFAULT 1, OrderDate timestamp, BookingDate timestamp, DeliveryDate timestamp, DivisionNr integer NOT NULL DEFAULT 0,
   UserName varchar(50), ProjectID integer NOT NULL DEFAULT 0, DefaultWarehouse integer NOT NULL DEFAULT 0, ReferenceText varchar(255),
   ReferenceOrderID integer NOT NULL DEFAULT 0, ReferenceOrderNumber varchar(50), ApprovalID integer NOT NULL DEFAULT 0, ApprovalLevelID integer NOT NULL DEFAULT 0,
   OrderSum numeric(19,4) NOT NULL DEFAULT 0, TaxSum numeric(19,4) NOT NULL DEFAULT 0, OrderSumGross numeric(19,4) NOT NULL DEFAULT 0,
+  OrderSumCashDiscountable numeric(19,4) NOT NULL DEFAULT 0,
   OrderCompleted smallint NOT NULL DEFAULT 0, MemoText text);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPos (OrderPosID integer PRIMARY KEY, OrderID integer NOT NULL DEFAULT 0, PosIndex integer NOT NULL DEFAULT 0,
   PosNumber varchar(20), PosType integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0, ProductNumber varchar(100), Name1 varchar(255), Name2 varchar(255),
@@ -2078,7 +2080,19 @@ CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVar (OrderPosID integer, VariantID 
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosRef (OrderPosID integer, ReferenceID integer NOT NULL DEFAULT 0, ReferenceType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderTax (OrderID integer, TaxKey integer NOT NULL DEFAULT 0, TaxRate numeric(19,4) NOT NULL DEFAULT 0,
   NetAmount numeric(19,4) NOT NULL DEFAULT 0, TaxAmount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (OrderID, TaxKey));
-CREATE TABLE IF NOT EXISTS tdPurchaseOrderPayments (OrderID integer, PaymentCondition integer NOT NULL DEFAULT 0, CreditCard varchar(50));
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderPayments (OrderID integer, PaymentCondition integer NOT NULL DEFAULT 0, CreditCard varchar(50),
+  IsDefault smallint NOT NULL DEFAULT 0, CollectionType varchar(50), ConditionDesc varchar(255), PaymentTarget integer NOT NULL DEFAULT 0,
+  CashDiscountPercent1 numeric(19,4) NOT NULL DEFAULT 0, CashDiscountPercent2 numeric(19,4) NOT NULL DEFAULT 0,
+  CashDiscountDuration1 integer NOT NULL DEFAULT 0, CashDiscountDuration2 integer NOT NULL DEFAULT 0, ValutaDate timestamp,
+  IsFixedDate smallint NOT NULL DEFAULT 0, PaymentSum numeric(19,4) NOT NULL DEFAULT 0);
+-- The collection type's print rules of the payment text (067): cash discount lines, stop after this payment.
+ALTER TABLE tdCollectionTypes ADD COLUMN IF NOT EXISTS PrintCashDiscount smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS StopPrintText smallint NOT NULL DEFAULT 0;
+-- A payment condition's own cash discount text per language and order type (0: every type), for
+-- purchase (067) and sales (072) orders.
+CREATE TABLE IF NOT EXISTS tdPaymentConditionPrintTextsPO (ConditionID integer NOT NULL, LanguageID varchar(10) NOT NULL DEFAULT '',
+  PurchaseOrderType integer NOT NULL DEFAULT 0, CashDiscountPrintText text);
+CREATE TABLE IF NOT EXISTS tdPaymentConditionPrintTexts (ConditionID integer NOT NULL, LanguageID varchar(10) NOT NULL DEFAULT '',
+  SalesOrderType integer NOT NULL DEFAULT 0, CashDiscountPrintText text);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderApprovals (ApprovalID integer PRIMARY KEY, MinOrderSum numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderApprovalLevels (ApprovalID integer, LevelID integer, PRIMARY KEY (ApprovalID, LevelID));
 CREATE TABLE IF NOT EXISTS tsTempDispoProductPlanning (OrderPosID integer, ProductID integer, BaseQuantity numeric(19,4), UserName varchar(50));

@@ -393,6 +393,18 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             oOrder.oMember.set_Prop("OrderSum", cOrderSum);
             oOrder.oMember.set_Prop("TaxSum", cTaxSum);
             oOrder.oMember.set_Prop("OrderSumGross", cOrderSum + cTaxSum);
+            // As for a sales order: the whole gross sum is cash discountable, the default payment
+            // takes the gross sum less the other payments, a payment without a fixed date the order date.
+            oOrder.oMember.set_Prop("OrderSumCashDiscountable", cOrderSum + cTaxSum);
+            PurchaseOrderPayment oDefault = oOrder.Payments.oDefaultPayment;
+            decimal cOtherPayments = 0;
+            foreach (PurchaseOrderPayment oPayment in oOrder.Payments)
+            {
+                if (oPayment != oDefault) cOtherPayments += oPayment.oMember.get_cProp("PaymentSum");
+                if (!oPayment.oMember.get_bProp("IsFixedDate", false) || !DataTypeFunctions.gbDate(oPayment.oMember.get_dtProp("ValutaDate")))
+                    oPayment.oMember.set_Prop("ValutaDate", oOrder.oMember.get_dtProp("OrderDate"));
+            }
+            if (oDefault != null) oDefault.oMember.set_Prop("PaymentSum", cOrderSum + cTaxSum - cOtherPayments);
             return true;
         }
 
@@ -518,6 +530,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderPosRef", "OrderPosID IN (SELECT OrderPosID FROM tdPurchaseOrderPos WHERE OrderID=" + lOrderID.ToString() + ")");
                 DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderPos", "OrderID=" + lOrderID.ToString());
                 DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderTax", "OrderID=" + lOrderID.ToString());
+                DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderPayments", "OrderID=" + lOrderID.ToString());
 
                 int lPosIndex = 0;
                 foreach (PurchaseOrderPos oPos in oOrder.Positions)
@@ -547,6 +560,11 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 {
                     oTax.oMember.set_Prop("OrderID", lOrderID);
                     mbInsert(oClientInfo, "tdPurchaseOrderTax", oTax.oMember);
+                }
+                foreach (PurchaseOrderPayment oPayment in oOrder.Payments)
+                {
+                    oPayment.oMember.set_Prop("OrderID", lOrderID);
+                    mbInsert(oClientInfo, "tdPurchaseOrderPayments", oPayment.oMember);
                 }
 
                 SysEvents.gbRaiseAfterEventObject(oClientInfo, "PurchaseOrder", "Save", bComplete ? "-1" : "0", oOrder, ref sMessage);
