@@ -2149,7 +2149,22 @@ ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS FromImport integer NOT NULL DEFA
 CREATE TABLE IF NOT EXISTS tdSalesOrderContractCancel (CancelID integer PRIMARY KEY, CancelDesc varchar(100), CancelType integer NOT NULL DEFAULT 0,
   CancelIntervalls integer NOT NULL DEFAULT 0, CancelRangeTyp integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSalesOrderContracts (ContractID integer PRIMARY KEY, Active smallint NOT NULL DEFAULT -1, IsCanceled smallint NOT NULL DEFAULT 0,
-  CancelID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, NextCancelDate timestamp);
+  CancelID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, NextCancelDate timestamp,
+  ContractNumber varchar(50), ContractTypeName varchar(50), CustomerID integer NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0,
+  PositionType integer NOT NULL DEFAULT 0, PreserveCustomer smallint NOT NULL DEFAULT 0, FactorCalcMode integer NOT NULL DEFAULT 0,
+  AddHeadText text, OrderReferenceText varchar(255));
+-- The contract run: a contract's order rows (order type, the term's interval: value, type, standard
+-- interval, split orders), its pauses, the batches of a run and each order's result.
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractTerms (TermID integer PRIMARY KEY, TermDesc varchar(100), IntervallValue integer NOT NULL DEFAULT 0,
+  IntervallType integer NOT NULL DEFAULT 0, StandardIntervall integer NOT NULL DEFAULT 0, SplitOrders integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractOrders (ContractOrderID integer PRIMARY KEY, ContractID integer NOT NULL DEFAULT 0,
+  ContractTermID integer NOT NULL DEFAULT 0, OrderType integer NOT NULL DEFAULT 0, DueDateFirst smallint NOT NULL DEFAULT 0,
+  BatchPrint smallint NOT NULL DEFAULT 0, PrintQuantity integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractPauses (ContractID integer NOT NULL DEFAULT 0, DateFrom timestamp, DateTo timestamp);
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractBatches (ContractBatchID integer PRIMARY KEY, UserName varchar(50), CreationDate timestamp,
+  DueDate timestamp, DivisionNr integer NOT NULL DEFAULT 0, BatchDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractResults (ContractResultsID integer PRIMARY KEY, ContractBatchID integer NOT NULL DEFAULT 0,
+  ContractID integer NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, ErrorText text);
 -- The contract run (its orders per period), the next cancel dates, the contracts' sales values,
 -- the correction wizard and the price change, each a server process.
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
