@@ -2597,6 +2597,16 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
   ('ComponentBatchCalc', 'dorrador.BusinessTasks.Calculation.Calculation', 'dorrador.BusinessTasks.Calculation.Calculation.ComponentBatchCalc', 50),
   ('ProductEKBatchCalc', 'dorrador.BusinessTasks.Calculation.Calculation', 'dorrador.BusinessTasks.Calculation.Calculation.ProductEKBatchCalc', 50)
   ON CONFLICT DO NOTHING;
+-- A calculation scheme's positions per version (direct costs of a cost element, indirect costs as a
+-- rate on a position, sums) with their details; the cost types a cost element gathers.
+CREATE TABLE IF NOT EXISTS tdCalculationDefinition (PosID integer PRIMARY KEY, SchemaID integer NOT NULL DEFAULT 0, VersionID integer NOT NULL DEFAULT 0,
+  PosIndex integer NOT NULL DEFAULT 0, PosType varchar(20), PosDesc varchar(255), OperatorType integer NOT NULL DEFAULT 0,
+  CalcEK1 smallint NOT NULL DEFAULT 0, CalcEK2 smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCalculationDefinitionDetailDirectCost (PosID integer PRIMARY KEY, CostElement integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCalculationDefinitionDetailIndirectCost (PosID integer PRIMARY KEY, CostRate numeric(19,4) NOT NULL DEFAULT 0,
+  RefPosID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCalculationDefinitionDetailSum (PosID integer PRIMARY KEY, SumType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCostElementCostTypes (CostElementID integer NOT NULL, CostTypeID integer NOT NULL, PRIMARY KEY (CostElementID, CostTypeID));
 
 -- ---------------------------------------------------------------------------------------------
 -- 107 BusinessTasks.HRMEmployeeAbsences: absence types, the vacation row per employee and year,
