@@ -908,7 +908,10 @@ CREATE TABLE IF NOT EXISTS tdImportComponentFieldTransformation (TemplateID inte
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('ComponentImportTemplates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Components', 'dorrador.BusinessTasks.Base.Updates.Components.ImportTemplates');
 -- 021 TimeModelEntryReasons: a changed availability of a reason goes to the time-model entries.
-CREATE TABLE IF NOT EXISTS tdTimeModelEntries (EntryID integer PRIMARY KEY, ReasonID integer, Available integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdTimeModelEntries (TimeModelEntryID integer PRIMARY KEY, ReasonID integer, Available integer NOT NULL DEFAULT 0,
+  TimeModelID integer NOT NULL DEFAULT 0, TimeModelEntryDesc varchar(100), IsDate timestamp, IsDay integer NOT NULL DEFAULT 0, FromTime timestamp,
+  ToTime timestamp, DayDesc varchar(50), IsWorkingDay smallint NOT NULL DEFAULT 0, IsHighDay smallint NOT NULL DEFAULT 0,
+  IsNonWorkingDay smallint NOT NULL DEFAULT 0, IsBreakTime smallint NOT NULL DEFAULT 0);
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('TimeModelEntryReasons', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Resources', 'dorrador.BusinessTasks.Base.Updates.Resources.TimeModelEntryReasons');
 -- 022 UserBasics, UserEditions: the user dialog (page 0 the user, page 1 his editions).
@@ -1580,6 +1583,12 @@ CREATE TABLE IF NOT EXISTS tdResourcePlanningAllocation (PlanningID integer, Pla
   ResourceMasterID integer NOT NULL DEFAULT 0, State integer NOT NULL DEFAULT 0, PRIMARY KEY (PlanningID, PlanningAllocationID));
 CREATE TABLE IF NOT EXISTS tdComponents (ComponentID integer PRIMARY KEY, DescriptionText varchar(255));
 ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS ComponentID integer NOT NULL DEFAULT 0;
+-- The time models (their entries are in section 021's tdTimeModelEntries) that a resource has
+-- itself or takes from its resource type.
+CREATE TABLE IF NOT EXISTS tdTimeModels (TimeModelID integer PRIMARY KEY, TimeModelDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdResourceTypes (ResourceTypeID integer PRIMARY KEY, ResourceTypeDesc varchar(100), DefaultTimeModelID integer NOT NULL DEFAULT 0,
+  FullAllocation integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdTimeModelEntryReasons (ReasonID integer PRIMARY KEY, ReasonDesc varchar(100), Available integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tsDoubleCheckFields (EntityID integer, FieldName varchar(100), PRIMARY KEY (EntityID, FieldName));
 INSERT INTO tdComponents (ComponentID, DescriptionText) VALUES (9301, 'Gehäuse') ON CONFLICT DO NOTHING;
 INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentID) VALUES (930101, 3, 9351, 9301) ON CONFLICT DO NOTHING;
@@ -2033,7 +2042,8 @@ ALTER TABLE tdResourcePlannings ADD COLUMN IF NOT EXISTS IsReadOnly smallint NOT
 -- The calendar allocations of a planning (121 Planning.bDelete removes them with the planning).
 CREATE TABLE IF NOT EXISTS tdResourceAllocation (AllocationID integer PRIMARY KEY, AllocationPlanID integer NOT NULL DEFAULT 0,
   PlanningAllocationID integer NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0, AllocFrom timestamp, AllocTo timestamp,
-  CalendarID integer NOT NULL DEFAULT 0, AllocAmount numeric(19,8) NOT NULL DEFAULT 0, AllocPriority integer NOT NULL DEFAULT 0, AllocationReminderDate timestamp);
+  CalendarID integer NOT NULL DEFAULT 0, AllocAmount numeric(19,8) NOT NULL DEFAULT 0, AllocPriority integer NOT NULL DEFAULT 0, AllocationReminderDate timestamp,
+  Utilization integer NOT NULL DEFAULT 100, AbsenceID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPPSProposals (PPSProposalID integer PRIMARY KEY, ProductID integer NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0,
   BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, Description varchar(255), ProposalDate timestamp, CreationDate timestamp, CreationUser varchar(50),
   DivisionNr integer NOT NULL DEFAULT 0);
@@ -2649,7 +2659,7 @@ INSERT INTO tdEmployeeLeaveRequestStatus (EmployeeLeaveRequestStatusID, StatusDe
 INSERT INTO tdAbsenteeismTypes (AbsenteeismTypeID, AbsenteeismTypeDesc, SubstractFromTotal) VALUES (10701, 'Urlaub', -1), (10702, 'Freizeitausgleich', 0);
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('AbsenteeismPlaningUseTimeModel', '-1');
 -- Time model 10701: Monday to Thursday are working days.
-INSERT INTO tdTimeModelEntries (EntryID, TimeModelID, IsDay, Available) VALUES (10701, 10701, 1, -1), (10702, 10701, 2, -1), (10703, 10701, 3, -1), (10704, 10701, 4, -1);
+INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, Available) VALUES (10701, 10701, 1, -1), (10702, 10701, 2, -1), (10703, 10701, 3, -1), (10704, 10701, 4, -1);
 INSERT INTO tdAddresses (AddressID, Matchcode, Name1) VALUES (10701, 'Urlauber', 'Uwe Urlauber'), (10702, 'Chefin', 'Carla Chefin') ON CONFLICT DO NOTHING;
 INSERT INTO tdEmployees (EmployeeID, AddressID, EmployeeNumber, EmployeeTimeModelID) VALUES (10701, 10701, 'MA-10701', 10701), (10702, 10702, 'MA-10702', 0)
 ON CONFLICT DO NOTHING;

@@ -441,9 +441,9 @@ Public Class TimeLine
 						" AND IsDay=" & WeekDay(dtNoTimeDate) & _
 						" UNION " & _
 			"SELECT 1,'',0,NULL,-1," & _
-			gsDateTime2Sql(CDate("1.1.1900 " & gsTime2Sql("00:00:00"))) & _
+			gsDateTime2Sql(gdtCDate("1.1.1900 00:00:00")) & _
 			"," & _
-			gsDateTime2Sql(CDate("1.1.1900 " & gsTime2Sql("23:59:59"))) & _
+			gsDateTime2Sql(gdtCDate("1.1.1900 23:59:59")) & _
 			",Null,Null,Null,Null,Null,-1,Null " & _
 			"FROM tdTimeModelEntries " & _
 						" ORDER BY FromTime,ToTime ")
@@ -495,9 +495,9 @@ Public Class TimeLine
 						" AND IsDay=" & WeekDay(dtNoTimeDate) & _
 						" UNION " & _
 			"SELECT 1,'',0,NULL,-1," & _
-			gsDateTime2Sql(CDate("1.1.1900 " & gsTime2Sql("00:00:00"))) & _
+			gsDateTime2Sql(gdtCDate("1.1.1900 00:00:00")) & _
 			"," & _
-			gsDateTime2Sql(CDate("1.1.1900 " & gsTime2Sql("23:59:59"))) & _
+			gsDateTime2Sql(gdtCDate("1.1.1900 23:59:59")) & _
 			",Null,Null,Null,Null,Null,-1,Null " & _
 			"FROM tdTimeModelEntries " & _
 						" ORDER BY FromTime,ToTime ")
@@ -731,9 +731,9 @@ Public Class TimeLine
 						" AND IsDay=" & WeekDay(dtNoTimeDate) & _
 						" UNION " & _
 			"SELECT 1,'',0,NULL,-1," & _
-			gsDateTime2Sql(CDate("1.1.1900 " & gsTime2Sql("00:00:00"))) & _
+			gsDateTime2Sql(gdtCDate("1.1.1900 00:00:00")) & _
 			"," & _
-			gsDateTime2Sql(CDate("1.1.1900 " & gsTime2Sql("23:59:59"))) & _
+			gsDateTime2Sql(gdtCDate("1.1.1900 23:59:59")) & _
 			",Null,Null,Null,Null,Null,-1,Null " & _
 			"FROM tdTimeModelEntries " & _
 						" ORDER BY FromTime,ToTime ")

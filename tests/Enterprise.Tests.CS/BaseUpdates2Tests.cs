@@ -71,13 +71,13 @@ public class BaseUpdates2Tests
     public void EntryReasonPassesAChangedAvailabilityToItsTimeModelEntries()
     {
         var oClientInfo = goSession();
-        DataMethods2.glDBDelete(oClientInfo, "tdTimeModelEntries", "EntryID BETWEEN 9901 AND 9903");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModelEntries(EntryID,ReasonID,Available) VALUES (9901,99,0),(9902,99,0),(9903,98,0)");
+        DataMethods2.glDBDelete(oClientInfo, "tdTimeModelEntries", "TimeModelEntryID BETWEEN 9901 AND 9903");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModelEntries(TimeModelEntryID,ReasonID,Available) VALUES (9901,99,0),(9902,99,0),(9903,98,0)");
 
         Assert.True(gbSave(oClientInfo, new BaseUpdateInfo { sEditName = "TimeModelEntryReasons", sRecordID = "99",
             sXmlOrigValues = "<Values><chkAvailable>0</chkAvailable></Values>", sXmlNewValues = "<Values><chkAvailable>-1</chkAvailable></Values>" }));
-        Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdTimeModelEntries", "Available=-1 AND EntryID BETWEEN 9901 AND 9903", "EntryID"));
-        Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "Available", "tdTimeModelEntries", "EntryID=9903", 1));
+        Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdTimeModelEntries", "Available=-1 AND TimeModelEntryID BETWEEN 9901 AND 9903", "TimeModelEntryID"));
+        Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "Available", "tdTimeModelEntries", "TimeModelEntryID=9903", 1));
     }
 
     const string UserDef = "<Table><UserName><DBTYPE>0</DBTYPE><REQUIRED>1</REQUIRED></UserName><UserDesc><DBTYPE>0</DBTYPE></UserDesc></Table>";
