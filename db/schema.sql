@@ -1580,15 +1580,22 @@ CREATE TABLE IF NOT EXISTS tdResourcePlannings (PlanningID integer PRIMARY KEY, 
 CREATE TABLE IF NOT EXISTS tdResourcePlanningAllocation (PlanningID integer, PlanningAllocationID integer, ResourceID integer NOT NULL DEFAULT 0,
   FromTime timestamp, ToTime timestamp, PlanningAllocationDesc varchar(200), Amount numeric(19,8) NOT NULL DEFAULT 0,
   MaxUsage integer NOT NULL DEFAULT 100, IsGroup smallint NOT NULL DEFAULT 0, GroupMasterID integer NOT NULL DEFAULT 0,
-  ResourceMasterID integer NOT NULL DEFAULT 0, State integer NOT NULL DEFAULT 0, PRIMARY KEY (PlanningID, PlanningAllocationID));
+  ResourceMasterID integer NOT NULL DEFAULT 0, State integer NOT NULL DEFAULT 0, Priority integer, AllocationReminderDate timestamp,
+  PRIMARY KEY (PlanningID, PlanningAllocationID));
 CREATE TABLE IF NOT EXISTS tdComponents (ComponentID integer PRIMARY KEY, DescriptionText varchar(255));
 ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS ComponentID integer NOT NULL DEFAULT 0;
 -- The time models (their entries are in section 021's tdTimeModelEntries) that a resource has
 -- itself or takes from its resource type.
 CREATE TABLE IF NOT EXISTS tdTimeModels (TimeModelID integer PRIMARY KEY, TimeModelDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdResourceTypes (ResourceTypeID integer PRIMARY KEY, ResourceTypeDesc varchar(100), DefaultTimeModelID integer NOT NULL DEFAULT 0,
-  FullAllocation integer NOT NULL DEFAULT 0);
+  FullAllocation integer NOT NULL DEFAULT 0, Unit varchar(20));
 CREATE TABLE IF NOT EXISTS tdTimeModelEntryReasons (ReasonID integer PRIMARY KEY, ReasonDesc varchar(100), Available integer NOT NULL DEFAULT 0);
+-- Time units (seconds, minutes, hours ...) with the factor to the base unit: multiplied, or divided (IsDivide).
+CREATE TABLE IF NOT EXISTS tdTimeUnits (UnitName varchar(20) PRIMARY KEY, UnitFactor integer NOT NULL DEFAULT 1, IsDivide smallint NOT NULL DEFAULT 0);
+INSERT INTO tdTimeUnits (UnitName, UnitFactor, IsDivide) VALUES ('s', 1, 0) ON CONFLICT DO NOTHING;
+-- A resource's members (the resources a group or planning resource is made of).
+CREATE TABLE IF NOT EXISTS tdResourceMembers (ResourceID integer NOT NULL, ResourceMemberID integer NOT NULL, MemberType integer NOT NULL DEFAULT 0,
+  MemberShipDesc varchar(200), Amount numeric(19,8) NOT NULL DEFAULT 0, MaxUsage integer NOT NULL DEFAULT 100);
 CREATE TABLE IF NOT EXISTS tsDoubleCheckFields (EntityID integer, FieldName varchar(100), PRIMARY KEY (EntityID, FieldName));
 INSERT INTO tdComponents (ComponentID, DescriptionText) VALUES (9301, 'Gehäuse') ON CONFLICT DO NOTHING;
 INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentID) VALUES (930101, 3, 9351, 9301) ON CONFLICT DO NOTHING;
@@ -2651,6 +2658,8 @@ CREATE TABLE IF NOT EXISTS tdEmployeeLeaveRequestLogs (EmployeeLeaveRequestLogID
   AnnualVacationEntitlement numeric(19,4), VacationDaysTaken numeric(19,4), RemainingVacationDays numeric(19,4), CreationDate timestamp,
   CreationUser varchar(50), ChangeDate timestamp, ChangeUser varchar(50));
 ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS ResourceTypeID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS UserInitials varchar(50);
+-- 121: a resource whose bookings are mailed as appointments.
+ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS AppointmentEmail smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdTimeModelMembers (TimeModelID integer, TimeModelMemberID integer, UseFrom timestamp, UseTo timestamp);
 CREATE TABLE IF NOT EXISTS tdAbsenteeismSpecialDays (SpecialDay timestamp, Description varchar(100), HalfDay smallint NOT NULL DEFAULT 0);
 ALTER TABLE tdTimeModelEntries ADD COLUMN IF NOT EXISTS TimeModelID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsDay integer NOT NULL DEFAULT 0,
