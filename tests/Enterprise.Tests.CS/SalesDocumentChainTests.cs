@@ -9,8 +9,14 @@ using Xunit;
 [Collection("SalesData28")]
 public class SalesDocumentChainTests
 {
+    static bool mbDataSetUp;
+
+    // Once a test run: the tests of other collections (mail) use the same customers.
     internal static void gSetUpData(ClientInfo oClientInfo)
     {
+        lock (typeof(SalesDocumentChainTests))
+        {
+        if (mbDataSetUp) return;
         foreach (string sSql in new[] {
             "DELETE FROM tdProductCustomerDiscounts WHERE DiscountID=2800001",
             "DELETE FROM tdProductCustomerPrices WHERE CustomerID IN (2800001,2800002)",
@@ -37,6 +43,8 @@ public class SalesDocumentChainTests
             // Customer 2800002 gets 10 % on product 2800011 from 1 piece on.
             "INSERT INTO tdProductCustomerDiscounts (DiscountID, CustomerID, ProductID, Quantity, Discount) VALUES (2800001, 2800002, 2800011, 1, 10)" })
             DataMethods2.glDBExecute(oClientInfo, sSql);
+        mbDataSetUp = true;
+        }
     }
 
     internal static int glSaveOrder(ClientInfo oClientInfo, int lOrderType, int lCustomerID, params decimal[] acQuantities)
