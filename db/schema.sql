@@ -2442,6 +2442,11 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('SalesOrder', 'Save', 2, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents'),
   ('SalesOrder', 'Delete', 1, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents'),
   ('SalesOrder', 'Delete', 2, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents');
+-- 045's coupon reports: a coupon's numbers, the uses of its numbers, the uses by address.
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('CouponList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponList'),
+  ('CouponUsedList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponUsedList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponUsedList'),
+  ('CouponAddressList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponAddressList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponAddressList');
 -- 006 WebPortal.Shop: the shop's data-source handlers (before-events of the portal's data sources).
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('WebPortal', 'DataSourceClause', 1, 6, 4, 'dorrador.FrontendApp.WebPortal.Shop', 'dorrador.FrontendApp.WebPortal.Shop.DataSourceEvent'),
@@ -2470,7 +2475,7 @@ ALTER TABLE tdCoupons ADD COLUMN IF NOT EXISTS NumberFormat varchar(50), ADD COL
   ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MinPosSum numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS MultiUse integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PriceType integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS ValidDays integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD COLUMN IF NOT EXISTS ValidTo timestamp,
-  ADD COLUMN IF NOT EXISTS IsPreSold smallint NOT NULL DEFAULT 0;
+  ADD COLUMN IF NOT EXISTS IsPreSold smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CouponDesc varchar(100);
 CREATE TABLE IF NOT EXISTS tdCouponNumbers (NumberID integer PRIMARY KEY, CouponID integer, CouponNumber varchar(50), CreationDate timestamp,
   CouponUsed smallint NOT NULL DEFAULT 0, AddressID integer, ContactID integer, UseDate timestamp, SumAddedValue numeric(19,4) NOT NULL DEFAULT 0,
   SumUsedValue numeric(19,4) NOT NULL DEFAULT 0, SumCurrentValue numeric(19,4) NOT NULL DEFAULT 0);
