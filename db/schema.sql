@@ -2946,7 +2946,8 @@ CREATE TABLE IF NOT EXISTS tdProductionOrderPositions (ProductionOrderPosID inte
   ReferenceKeyID integer NOT NULL DEFAULT 0, ReferenceKeyVariantID integer NOT NULL DEFAULT 0, ReferenceKeyVersionID integer NOT NULL DEFAULT 0,
   ReferenceProductionOrderID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, ComponentPosUnit varchar(50),
   ComponentBaseQuantity numeric(19,4) NOT NULL DEFAULT 0, ExternalProduction integer NOT NULL DEFAULT 0, SupplierID integer NOT NULL DEFAULT 0,
-  ExtProductID integer NOT NULL DEFAULT 0, WorkcenterID integer NOT NULL DEFAULT 0, DescriptionText varchar(255), StateSet smallint NOT NULL DEFAULT 0);
+  ExtProductID integer NOT NULL DEFAULT 0, WorkcenterID integer NOT NULL DEFAULT 0, DescriptionText varchar(255), StateSet smallint NOT NULL DEFAULT 0,
+  ComponentPosDecimals integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStates (ProductionOrderPositionStateID integer PRIMARY KEY, ProductionOrderPosID integer,
   ProductionOrderID integer, StateID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0, StateDate timestamp, CalcPrice numeric(19,4) NOT NULL DEFAULT 0,
   ParentPosStateID integer NOT NULL DEFAULT 0, HeadStateID integer NOT NULL DEFAULT 0);
