@@ -2442,6 +2442,11 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('SalesOrder', 'Save', 2, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents'),
   ('SalesOrder', 'Delete', 1, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents'),
   ('SalesOrder', 'Delete', 2, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents');
+-- What 046's recalculation reads and writes: a representative's commission group and factor, the
+-- factor of a group from a turnover on.
+ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS CommissionGroup varchar(50), ADD COLUMN IF NOT EXISTS CommissionFactor numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdCommissionFactors (CommissionGroup varchar(50) NOT NULL, Turnover numeric(19,4) NOT NULL DEFAULT 0,
+  CommissionFactor numeric(19,4) NOT NULL DEFAULT 0);
 -- 045's coupon reports: a coupon's numbers, the uses of its numbers, the uses by address.
 INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
   ('CouponList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponList'),
@@ -2983,7 +2988,8 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
   ('PriceMatrix', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'PriceMatrix', 'dorrador.BusinessTasks.Reporting.SalesBasics.PriceMatrix')
 ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdCommissionGroups (CommissionGroupName varchar(50) PRIMARY KEY, CommissionGroupDesc varchar(255),
-  CommissionBase integer NOT NULL DEFAULT 0, CommissionDueType integer NOT NULL DEFAULT 0, CommissionRate numeric(19,4) NOT NULL DEFAULT 0);
+  CommissionBase integer NOT NULL DEFAULT 0, CommissionDueType integer NOT NULL DEFAULT 0, CommissionRate numeric(19,4) NOT NULL DEFAULT 0,
+  CommissionFactorCalcType integer NOT NULL DEFAULT 0);
 INSERT INTO tdCommissionGroups (CommissionGroupName, CommissionGroupDesc, CommissionBase, CommissionDueType, CommissionRate) VALUES
   ('AUSSEN', 'Außendienst', 1, 0, 5), ('INNEN', 'Innendienst', 0, 0, 2.5), ('SHOP', 'Webshop', 3, 0, 1)
 ON CONFLICT DO NOTHING;
