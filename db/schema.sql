@@ -421,7 +421,7 @@ CREATE TABLE tdProducts (
   ManufacturerID integer NOT NULL DEFAULT 0,
   ProductionUnit varchar(50)
 );
-CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255), ProductGroupDesc varchar(255));
+CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255), ProductGroupDesc varchar(255), PriceGroup varchar(50));
 
 -- ---------------------------------------------------------------------------------------------
 -- Rows: the database, its administrator and one client session as a successful login leaves
@@ -895,6 +895,7 @@ ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CurrencyUnit varchar(10);
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS PriceType smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS TaxEUCountry varchar(10) NOT NULL DEFAULT '';
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0;
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS AddDiscount numeric(19,4) NOT NULL DEFAULT 0;
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS SalesUnit varchar(50);
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS SalesPriceUnit varchar(50);
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0;
@@ -934,6 +935,9 @@ INSERT INTO tdCustomers (CustomerID, CurrencyUnit, PriceType, Taxation) VALUES (
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, SalesUnit, Taxation) VALUES (9471, 'P-9471', 'Stk', 'Stk', 1);
 INSERT INTO tdProductCustomers (CustomerID, ProductID, PriceDecimals, CurrUnit) VALUES (9470, 9471, 2, 'EUR');
 INSERT INTO tdProductCustomerPrices (CustomerID, ProductID, Quantity, Price) VALUES (9470, 9471, 1, 10), (9470, 9471, 10, 8.5);
+-- A customer's discount on a product from a quantity on; a price list that gives no discounts.
+CREATE TABLE IF NOT EXISTS tdProductCustomerDiscounts (DiscountID integer PRIMARY KEY, CustomerID integer, ProductID integer,
+  VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- 091 BusinessTasks.Base.MailTools, 064 FrontendApp.ASPMailTools: mail folders (entity 9800)
@@ -991,7 +995,10 @@ CREATE TABLE IF NOT EXISTS tdImportComponentFieldTransformation (TemplateID inte
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('ComponentImportTemplates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Components', 'dorrador.BusinessTasks.Base.Updates.Components.ImportTemplates');
 -- 021 TimeModelEntryReasons: a changed availability of a reason goes to the time-model entries.
-CREATE TABLE IF NOT EXISTS tdTimeModelEntries (EntryID integer PRIMARY KEY, ReasonID integer, Available integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdTimeModelEntries (TimeModelEntryID integer PRIMARY KEY, ReasonID integer, Available integer NOT NULL DEFAULT 0,
+  TimeModelID integer NOT NULL DEFAULT 0, TimeModelEntryDesc varchar(100), IsDate timestamp, IsDay integer NOT NULL DEFAULT 0, FromTime timestamp,
+  ToTime timestamp, DayDesc varchar(50), IsWorkingDay smallint NOT NULL DEFAULT 0, IsHighDay smallint NOT NULL DEFAULT 0,
+  IsNonWorkingDay smallint NOT NULL DEFAULT 0, IsBreakTime smallint NOT NULL DEFAULT 0);
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('TimeModelEntryReasons', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Resources', 'dorrador.BusinessTasks.Base.Updates.Resources.TimeModelEntryReasons');
 -- 022 UserBasics, UserEditions: the user dialog (page 0 the user, page 1 his editions).
@@ -1840,8 +1847,9 @@ ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CustomerNumber varchar(50), ADD
   ADD COLUMN IF NOT EXISTS CollectiveInvoiceType varchar(50), ADD COLUMN IF NOT EXISTS CreationDate timestamp,
   ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS RepresentativeNumber varchar(50);
-CREATE TABLE IF NOT EXISTS tdCustomerGroups (CustomerGroupName varchar(50) PRIMARY KEY, CustomerGroupTree varchar(255));
-CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceListDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdCustomerGroups (CustomerGroupName varchar(50) PRIMARY KEY, CustomerGroupTree varchar(255),
+  DiscountListID integer NOT NULL DEFAULT 0, PriceGroup varchar(50));
+CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceListDesc varchar(100), NoDiscounts smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdDiscountLists (DiscountListID integer PRIMARY KEY, DiscountListDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY, ConditionDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
@@ -2026,8 +2034,6 @@ ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS LockTypes integer, ADD COLUMN IF
 -- 100 (issue 27): the tables that a product copy (ProductMain) copies beside those made elsewhere:
 -- a set's parts, the customer discounts, the sales and purchase budgets of a product; the lock types.
 CREATE TABLE IF NOT EXISTS tdProductCombinations (MainProductID integer, SubProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 1);
-CREATE TABLE IF NOT EXISTS tdProductCustomerDiscounts (DiscountID integer PRIMARY KEY, ProductID integer, CustomerID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
-  Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdBudgetSalesProducts (ProductID integer, DivisionNr integer NOT NULL DEFAULT 0, SalesPeriod integer, CombinationsMark integer NOT NULL DEFAULT 0,
   QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdBudgetPurchaseProducts (ProductID integer, DivisionNr integer NOT NULL DEFAULT 0, PurchasePeriod integer,
@@ -2205,9 +2211,22 @@ CREATE TABLE IF NOT EXISTS tdResourcePlannings (PlanningID integer PRIMARY KEY, 
 CREATE TABLE IF NOT EXISTS tdResourcePlanningAllocation (PlanningID integer, PlanningAllocationID integer, ResourceID integer NOT NULL DEFAULT 0,
   FromTime timestamp, ToTime timestamp, PlanningAllocationDesc varchar(200), Amount numeric(19,8) NOT NULL DEFAULT 0,
   MaxUsage integer NOT NULL DEFAULT 100, IsGroup smallint NOT NULL DEFAULT 0, GroupMasterID integer NOT NULL DEFAULT 0,
-  ResourceMasterID integer NOT NULL DEFAULT 0, State integer NOT NULL DEFAULT 0, PRIMARY KEY (PlanningID, PlanningAllocationID));
+  ResourceMasterID integer NOT NULL DEFAULT 0, State integer NOT NULL DEFAULT 0, Priority integer, AllocationReminderDate timestamp,
+  PRIMARY KEY (PlanningID, PlanningAllocationID));
 CREATE TABLE IF NOT EXISTS tdComponents (ComponentID integer PRIMARY KEY, DescriptionText varchar(255));
 ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS ComponentID integer NOT NULL DEFAULT 0;
+-- The time models (their entries are in section 021's tdTimeModelEntries) that a resource has
+-- itself or takes from its resource type.
+CREATE TABLE IF NOT EXISTS tdTimeModels (TimeModelID integer PRIMARY KEY, TimeModelDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdResourceTypes (ResourceTypeID integer PRIMARY KEY, ResourceTypeDesc varchar(100), DefaultTimeModelID integer NOT NULL DEFAULT 0,
+  FullAllocation integer NOT NULL DEFAULT 0, Unit varchar(20));
+CREATE TABLE IF NOT EXISTS tdTimeModelEntryReasons (ReasonID integer PRIMARY KEY, ReasonDesc varchar(100), Available integer NOT NULL DEFAULT 0);
+-- Time units (seconds, minutes, hours ...) with the factor to the base unit: multiplied, or divided (IsDivide).
+CREATE TABLE IF NOT EXISTS tdTimeUnits (UnitName varchar(20) PRIMARY KEY, UnitFactor integer NOT NULL DEFAULT 1, IsDivide smallint NOT NULL DEFAULT 0);
+INSERT INTO tdTimeUnits (UnitName, UnitFactor, IsDivide) VALUES ('s', 1, 0) ON CONFLICT DO NOTHING;
+-- A resource's members (the resources a group or planning resource is made of).
+CREATE TABLE IF NOT EXISTS tdResourceMembers (ResourceID integer NOT NULL, ResourceMemberID integer NOT NULL, MemberType integer NOT NULL DEFAULT 0,
+  MemberShipDesc varchar(200), Amount numeric(19,8) NOT NULL DEFAULT 0, MaxUsage integer NOT NULL DEFAULT 100);
 CREATE TABLE IF NOT EXISTS tsDoubleCheckFields (EntityID integer, FieldName varchar(100), PRIMARY KEY (EntityID, FieldName));
 INSERT INTO tdComponents (ComponentID, DescriptionText) VALUES (9301, 'Gehäuse') ON CONFLICT DO NOTHING;
 INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentID) VALUES (930101, 3, 9351, 9301) ON CONFLICT DO NOTHING;
@@ -2870,7 +2889,8 @@ ALTER TABLE tdResourcePlannings ADD COLUMN IF NOT EXISTS IsReadOnly smallint NOT
 -- The calendar allocations of a planning (121 Planning.bDelete removes them with the planning).
 CREATE TABLE IF NOT EXISTS tdResourceAllocation (AllocationID integer PRIMARY KEY, AllocationPlanID integer NOT NULL DEFAULT 0,
   PlanningAllocationID integer NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0, AllocFrom timestamp, AllocTo timestamp,
-  CalendarID integer NOT NULL DEFAULT 0, AllocAmount numeric(19,8) NOT NULL DEFAULT 0, AllocPriority integer NOT NULL DEFAULT 0, AllocationReminderDate timestamp);
+  CalendarID integer NOT NULL DEFAULT 0, AllocAmount numeric(19,8) NOT NULL DEFAULT 0, AllocPriority integer NOT NULL DEFAULT 0, AllocationReminderDate timestamp,
+  Utilization integer NOT NULL DEFAULT 100, AbsenceID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPPSProposals (PPSProposalID integer PRIMARY KEY, ProductID integer NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0,
   BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, Description varchar(255), ProposalDate timestamp, CreationDate timestamp, CreationUser varchar(50),
   DivisionNr integer NOT NULL DEFAULT 0);
@@ -2896,13 +2916,15 @@ INSERT INTO tsTempPPSScheduling (UserInitials, PPSJournalID, PPSOrderPosID, Time
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS CurrencyUnit varchar(10),
   ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MinOrderValue numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderTypes (OrderType integer PRIMARY KEY, TypeDesc varchar(100), MenuPosition integer NOT NULL DEFAULT 0,
-  Edition integer NOT NULL DEFAULT 0, WarehouseStock integer NOT NULL DEFAULT 0, IsBlanketOrder smallint NOT NULL DEFAULT 0);
+  Edition integer NOT NULL DEFAULT 0, WarehouseStock integer NOT NULL DEFAULT 0, IsBlanketOrder smallint NOT NULL DEFAULT 0,
+  StateInput integer NOT NULL DEFAULT 0, StateOutput integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrders (OrderID integer PRIMARY KEY, OrderNumber varchar(50), OrderType integer NOT NULL DEFAULT 0, OrderTypeDesc varchar(100),
   SupplierID integer NOT NULL DEFAULT 0, SupplierNumber varchar(50), Matchcode varchar(100), Taxation integer NOT NULL DEFAULT 0, CurrUnit varchar(10),
   CurrRate numeric(19,8) NOT NULL DEFAULT 1, OrderDate timestamp, BookingDate timestamp, DeliveryDate timestamp, DivisionNr integer NOT NULL DEFAULT 0,
   UserName varchar(50), ProjectID integer NOT NULL DEFAULT 0, DefaultWarehouse integer NOT NULL DEFAULT 0, ReferenceText varchar(255),
   ReferenceOrderID integer NOT NULL DEFAULT 0, ReferenceOrderNumber varchar(50), ApprovalID integer NOT NULL DEFAULT 0, ApprovalLevelID integer NOT NULL DEFAULT 0,
   OrderSum numeric(19,4) NOT NULL DEFAULT 0, TaxSum numeric(19,4) NOT NULL DEFAULT 0, OrderSumGross numeric(19,4) NOT NULL DEFAULT 0,
+  OrderSumCashDiscountable numeric(19,4) NOT NULL DEFAULT 0,
   OrderCompleted smallint NOT NULL DEFAULT 0, MemoText text);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPos (OrderPosID integer PRIMARY KEY, OrderID integer NOT NULL DEFAULT 0, PosIndex integer NOT NULL DEFAULT 0,
   PosNumber varchar(20), PosType integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0, ProductNumber varchar(100), Name1 varchar(255), Name2 varchar(255),
@@ -2915,7 +2937,19 @@ CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVar (OrderPosID integer, VariantID 
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosRef (OrderPosID integer, ReferenceID integer NOT NULL DEFAULT 0, ReferenceType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderTax (OrderID integer, TaxKey integer NOT NULL DEFAULT 0, TaxRate numeric(19,4) NOT NULL DEFAULT 0,
   NetAmount numeric(19,4) NOT NULL DEFAULT 0, TaxAmount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (OrderID, TaxKey));
-CREATE TABLE IF NOT EXISTS tdPurchaseOrderPayments (OrderID integer, PaymentCondition integer NOT NULL DEFAULT 0, CreditCard varchar(50));
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderPayments (OrderID integer, PaymentCondition integer NOT NULL DEFAULT 0, CreditCard varchar(50),
+  IsDefault smallint NOT NULL DEFAULT 0, CollectionType varchar(50), ConditionDesc varchar(255), PaymentTarget integer NOT NULL DEFAULT 0,
+  CashDiscountPercent1 numeric(19,4) NOT NULL DEFAULT 0, CashDiscountPercent2 numeric(19,4) NOT NULL DEFAULT 0,
+  CashDiscountDuration1 integer NOT NULL DEFAULT 0, CashDiscountDuration2 integer NOT NULL DEFAULT 0, ValutaDate timestamp,
+  IsFixedDate smallint NOT NULL DEFAULT 0, PaymentSum numeric(19,4) NOT NULL DEFAULT 0);
+-- The collection type's print rules of the payment text (067): cash discount lines, stop after this payment.
+ALTER TABLE tdCollectionTypes ADD COLUMN IF NOT EXISTS PrintCashDiscount smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS StopPrintText smallint NOT NULL DEFAULT 0;
+-- A payment condition's own cash discount text per language and order type (0: every type), for
+-- purchase (067) and sales (072) orders.
+CREATE TABLE IF NOT EXISTS tdPaymentConditionPrintTextsPO (ConditionID integer NOT NULL, LanguageID varchar(10) NOT NULL DEFAULT '',
+  PurchaseOrderType integer NOT NULL DEFAULT 0, CashDiscountPrintText text);
+CREATE TABLE IF NOT EXISTS tdPaymentConditionPrintTexts (ConditionID integer NOT NULL, LanguageID varchar(10) NOT NULL DEFAULT '',
+  SalesOrderType integer NOT NULL DEFAULT 0, CashDiscountPrintText text);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderApprovals (ApprovalID integer PRIMARY KEY, MinOrderSum numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderApprovalLevels (ApprovalID integer, LevelID integer, PRIMARY KEY (ApprovalID, LevelID));
 CREATE TABLE IF NOT EXISTS tsTempDispoProductPlanning (OrderPosID integer, ProductID integer, BaseQuantity numeric(19,4), UserName varchar(50));
@@ -2974,7 +3008,28 @@ ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS FromImport integer NOT NULL DEFA
 CREATE TABLE IF NOT EXISTS tdSalesOrderContractCancel (CancelID integer PRIMARY KEY, CancelDesc varchar(100), CancelType integer NOT NULL DEFAULT 0,
   CancelIntervalls integer NOT NULL DEFAULT 0, CancelRangeTyp integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSalesOrderContracts (ContractID integer PRIMARY KEY, Active smallint NOT NULL DEFAULT -1, IsCanceled smallint NOT NULL DEFAULT 0,
-  CancelID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, NextCancelDate timestamp);
+  CancelID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, NextCancelDate timestamp,
+  ContractNumber varchar(50), ContractTypeName varchar(50), CustomerID integer NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0,
+  PositionType integer NOT NULL DEFAULT 0, PreserveCustomer smallint NOT NULL DEFAULT 0, FactorCalcMode integer NOT NULL DEFAULT 0,
+  AddHeadText text, OrderReferenceText varchar(255));
+-- The contract run: a contract's order rows (order type, the term's interval: value, type, standard
+-- interval, split orders), its pauses, the batches of a run and each order's result.
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractTerms (TermID integer PRIMARY KEY, TermDesc varchar(100), IntervallValue integer NOT NULL DEFAULT 0,
+  IntervallType integer NOT NULL DEFAULT 0, StandardIntervall integer NOT NULL DEFAULT 0, SplitOrders integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractPauses (ContractID integer NOT NULL DEFAULT 0, DateFrom timestamp, DateTo timestamp);
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractBatches (ContractBatchID integer PRIMARY KEY, UserName varchar(50), CreationDate timestamp,
+  DueDate timestamp, DivisionNr integer NOT NULL DEFAULT 0, BatchDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractResults (ContractResultsID integer PRIMARY KEY, ContractBatchID integer NOT NULL DEFAULT 0,
+  ContractID integer NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, ErrorText text);
+-- The contract run (its orders per period), the next cancel dates, the contracts' sales values,
+-- the correction wizard and the price change, each a server process.
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('SalesContracts', 'dorrador.BusinessTasks.Sales.Contracts', 'dorrador.BusinessTasks.Sales.Contracts.Contracts', 50),
+  ('SalesContractsNextCancelDates', 'dorrador.BusinessTasks.Sales.Contracts', 'dorrador.BusinessTasks.Sales.Contracts.NextCancelDates', 50),
+  ('SalesContractsSalesValues', 'dorrador.BusinessTasks.Sales.Contracts', 'dorrador.BusinessTasks.Sales.Contracts.SalesValues', 50),
+  ('SalesContractsCorrectionWizard', 'dorrador.BusinessTasks.Sales.Contracts', 'dorrador.BusinessTasks.Sales.Contracts.CorrectionWizardProcess', 50),
+  ('SalesContractsPriceChange', 'dorrador.BusinessTasks.Sales.Contracts', 'dorrador.BusinessTasks.Sales.Contracts.ServerProcessPriceChange', 50)
+  ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 144 BusinessTasks.Sales.Orders (with 151 stock sessions, 153 reservations, 104 CRM marketing,
@@ -2993,10 +3048,16 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderTypes (OrderType integer PRIMARY KEY, Typ
   CheckSerialCharge smallint NOT NULL DEFAULT 0, CommissionType integer NOT NULL DEFAULT 0, DefaultWarehouse integer NOT NULL DEFAULT 0,
   PaymentConditions smallint NOT NULL DEFAULT 0, SaveVersions smallint NOT NULL DEFAULT 0,
   TransformOrderDefaultWarehouse smallint NOT NULL DEFAULT 0, CloseProjectPerProjectState smallint NOT NULL DEFAULT 0);
-INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, Fincancials, IsOffer, WarehouseStock) VALUES
-  (1, 'Angebot', 'AN', 'SalesOffer', 0, -1, 0), (2, 'Auftrag', 'AB', 'SalesOrder', 0, 0, 0),
-  (3, 'Lieferschein', 'LS', 'SalesDelivery', 0, 0, -1), (4, 'Rechnung', 'RE', 'SalesInvoice', 1, 0, 0)
+-- The document chain quote -> order -> delivery -> invoice: the order books the ordered quantity
+-- (State1), the delivery takes what is ordered and books it delivered (State2), the invoice takes
+-- what is delivered and books it invoiced (State3). An invoice's Fincancials is negative (a customer's
+-- debt); a positive value is a credit (the open item and the ZUGFeRD amounts are negated).
+INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, Fincancials, IsOffer, WarehouseStock, StateInput, StateOutput) VALUES
+  (1, 'Angebot', 'AN', 'SalesOffer', 0, -1, 0, 0, 0), (2, 'Auftrag', 'AB', 'SalesOrder', 0, 0, 0, 0, 1),
+  (3, 'Lieferschein', 'LS', 'SalesDelivery', 0, 0, -1, 1, 2), (4, 'Rechnung', 'RE', 'SalesInvoice', -1, 0, 0, 2, 4)
   ON CONFLICT (OrderType) DO NOTHING;
+-- 147's discount of a position (gbSetProduct): the division's discount list.
+ALTER TABLE tdDivisions ADD COLUMN IF NOT EXISTS DiscountListID integer NOT NULL DEFAULT 0;
 ALTER TABLE tdSalesOrderTypes ADD COLUMN IF NOT EXISTS ShowDeliveryDate smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS OrderPriceList integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS OrderDiscountList integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdOrderTextDefaults (OrderType integer, IsSales smallint NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0,
@@ -3142,7 +3203,10 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderAddresses (OrderID integer PRIMARY KEY, S
 CREATE TABLE IF NOT EXISTS tdSalesOrderAdditionalAddresses (OrderID integer, AddressType integer, AddressID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdAttributesAssignment (EntityID integer, RecordID integer, AttributeID integer, AttributeValue varchar(255));
 ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PosNumber varchar(20);
+-- Whether a position takes discounts, kept for its follow-up documents (147's discount stays).
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS GetsDiscount smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosCommissions (CommissionID integer PRIMARY KEY, OrderID integer, OrderPosID integer, RepresentativeID integer NOT NULL DEFAULT 0,
+  Representative integer NOT NULL DEFAULT 0,
   CommissionPercent numeric(19,4) NOT NULL DEFAULT 0, CommissionAmount numeric(19,4) NOT NULL DEFAULT 0, PaymentSum numeric(19,4) NOT NULL DEFAULT 0,
   CustomerPaymentRate numeric(19,4) NOT NULL DEFAULT 0, PaymentBatchID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosCombinations (OrderPosCombID integer PRIMARY KEY, OrderID integer, OrderPosID integer, ProductID integer,
@@ -3213,6 +3277,25 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
   ('CouponCreateProcess', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Sales.Coupons.CreateProcess', 50),
   ('CheckPayments', 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CheckPayments', 50)
   ON CONFLICT DO NOTHING;
+-- A sales order's save and delete (144 raises SalesOrder/Save and /Delete): 045 books the coupons
+-- sold and redeemed on its positions, 046 recalculates the commission factors of its representatives.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('SalesOrder', 'Save', 1, 2, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Sales.Coupons.EventSalesOrderSave'),
+  ('SalesOrder', 'Delete', 1, 2, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.Sales.Coupons.EventSalesOrderDelete'),
+  ('SalesOrder', 'Save', 1, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents'),
+  ('SalesOrder', 'Save', 2, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents'),
+  ('SalesOrder', 'Delete', 1, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents'),
+  ('SalesOrder', 'Delete', 2, 3, 4, 'dorrador.BusinessTasks.Sales.OrderComm', 'dorrador.BusinessTasks.Sales.OrderComm.CommissionFactorEvents');
+-- What 046's recalculation reads and writes: a representative's commission group and factor, the
+-- factor of a group from a turnover on.
+ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS CommissionGroup varchar(50), ADD COLUMN IF NOT EXISTS CommissionFactor numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdCommissionFactors (CommissionGroup varchar(50) NOT NULL, Turnover numeric(19,4) NOT NULL DEFAULT 0,
+  CommissionFactor numeric(19,4) NOT NULL DEFAULT 0);
+-- 045's coupon reports: a coupon's numbers, the uses of its numbers, the uses by address.
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('CouponList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponList'),
+  ('CouponUsedList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponUsedList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponUsedList'),
+  ('CouponAddressList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponAddressList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponAddressList');
 -- 006 WebPortal.Shop: the shop's data-source handlers (before-events of the portal's data sources).
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('WebPortal', 'DataSourceClause', 1, 6, 4, 'dorrador.FrontendApp.WebPortal.Shop', 'dorrador.FrontendApp.WebPortal.Shop.DataSourceEvent'),
@@ -3241,7 +3324,7 @@ ALTER TABLE tdCoupons ADD COLUMN IF NOT EXISTS NumberFormat varchar(50), ADD COL
   ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MinPosSum numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS MultiUse integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PriceType integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS ValidDays integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD COLUMN IF NOT EXISTS ValidTo timestamp,
-  ADD COLUMN IF NOT EXISTS IsPreSold smallint NOT NULL DEFAULT 0;
+  ADD COLUMN IF NOT EXISTS IsPreSold smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CouponDesc varchar(100);
 CREATE TABLE IF NOT EXISTS tdCouponNumbers (NumberID integer PRIMARY KEY, CouponID integer, CouponNumber varchar(50), CreationDate timestamp,
   CouponUsed smallint NOT NULL DEFAULT 0, AddressID integer, ContactID integer, UseDate timestamp, SumAddedValue numeric(19,4) NOT NULL DEFAULT 0,
   SumUsedValue numeric(19,4) NOT NULL DEFAULT 0, SumCurrentValue numeric(19,4) NOT NULL DEFAULT 0);
@@ -3395,6 +3478,24 @@ INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (10311, 'P-10
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS PPSVariantMatching smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS NoPPSSubOrderCreating smallint NOT NULL DEFAULT 0;
+-- The calculation of a production order's costs by its proposal's scheme; the batch runs that
+-- calculate bills of materials and products' purchase prices.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('ProductionOrder', 'CalcProductionOrderCosts', 1, 1, 4, 'dorrador.BusinessTasks.Calculation.Calculation', 'dorrador.BusinessTasks.Calculation.Calculation.CalculationEvents');
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('ComponentBatchCalc', 'dorrador.BusinessTasks.Calculation.Calculation', 'dorrador.BusinessTasks.Calculation.Calculation.ComponentBatchCalc', 50),
+  ('ProductEKBatchCalc', 'dorrador.BusinessTasks.Calculation.Calculation', 'dorrador.BusinessTasks.Calculation.Calculation.ProductEKBatchCalc', 50)
+  ON CONFLICT DO NOTHING;
+-- A calculation scheme's positions per version (direct costs of a cost element, indirect costs as a
+-- rate on a position, sums) with their details; the cost types a cost element gathers.
+CREATE TABLE IF NOT EXISTS tdCalculationDefinition (PosID integer PRIMARY KEY, SchemaID integer NOT NULL DEFAULT 0, VersionID integer NOT NULL DEFAULT 0,
+  PosIndex integer NOT NULL DEFAULT 0, PosType varchar(20), PosDesc varchar(255), OperatorType integer NOT NULL DEFAULT 0,
+  CalcEK1 smallint NOT NULL DEFAULT 0, CalcEK2 smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCalculationDefinitionDetailDirectCost (PosID integer PRIMARY KEY, CostElement integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCalculationDefinitionDetailIndirectCost (PosID integer PRIMARY KEY, CostRate numeric(19,4) NOT NULL DEFAULT 0,
+  RefPosID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCalculationDefinitionDetailSum (PosID integer PRIMARY KEY, SumType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCostElementCostTypes (CostElementID integer NOT NULL, CostTypeID integer NOT NULL, PRIMARY KEY (CostElementID, CostTypeID));
 
 -- ---------------------------------------------------------------------------------------------
 -- 107 BusinessTasks.HRMEmployeeAbsences: absence types, the vacation row per employee and year,
@@ -3432,6 +3533,8 @@ CREATE TABLE IF NOT EXISTS tdEmployeeLeaveRequestLogs (EmployeeLeaveRequestLogID
   AnnualVacationEntitlement numeric(19,4), VacationDaysTaken numeric(19,4), RemainingVacationDays numeric(19,4), CreationDate timestamp,
   CreationUser varchar(50), ChangeDate timestamp, ChangeUser varchar(50));
 ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS ResourceTypeID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS UserInitials varchar(50);
+-- 121: a resource whose bookings are mailed as appointments.
+ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS AppointmentEmail smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdTimeModelMembers (TimeModelID integer, TimeModelMemberID integer, UseFrom timestamp, UseTo timestamp);
 CREATE TABLE IF NOT EXISTS tdAbsenteeismSpecialDays (SpecialDay timestamp, Description varchar(100), HalfDay smallint NOT NULL DEFAULT 0);
 ALTER TABLE tdTimeModelEntries ADD COLUMN IF NOT EXISTS TimeModelID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsDay integer NOT NULL DEFAULT 0,
@@ -3440,7 +3543,7 @@ INSERT INTO tdEmployeeLeaveRequestStatus (EmployeeLeaveRequestStatusID, StatusDe
 INSERT INTO tdAbsenteeismTypes (AbsenteeismTypeID, AbsenteeismTypeDesc, SubstractFromTotal) VALUES (10701, 'Urlaub', -1), (10702, 'Freizeitausgleich', 0);
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('AbsenteeismPlaningUseTimeModel', '-1');
 -- Time model 10701: Monday to Thursday are working days.
-INSERT INTO tdTimeModelEntries (EntryID, TimeModelID, IsDay, Available) VALUES (10701, 10701, 1, -1), (10702, 10701, 2, -1), (10703, 10701, 3, -1), (10704, 10701, 4, -1);
+INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, Available) VALUES (10701, 10701, 1, -1), (10702, 10701, 2, -1), (10703, 10701, 3, -1), (10704, 10701, 4, -1);
 INSERT INTO tdAddresses (AddressID, Matchcode, Name1) VALUES (10701, 'Urlauber', 'Uwe Urlauber'), (10702, 'Chefin', 'Carla Chefin') ON CONFLICT DO NOTHING;
 INSERT INTO tdEmployees (EmployeeID, AddressID, EmployeeNumber, EmployeeTimeModelID) VALUES (10701, 10701, 'MA-10701', 10701), (10702, 10702, 'MA-10702', 0)
 ON CONFLICT DO NOTHING;
@@ -3503,6 +3606,11 @@ ALTER TABLE tdCollectionTypes ADD COLUMN IF NOT EXISTS CollectionTypeDesc varcha
   ADD COLUMN IF NOT EXISTS PaymentSystem varchar(50), ADD COLUMN IF NOT EXISTS HasBankAccount smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS Department varchar(100);
 ALTER TABLE tdBankData ADD COLUMN IF NOT EXISTS Bank varchar(100), ADD COLUMN IF NOT EXISTS BankNumber varchar(20), ADD COLUMN IF NOT EXISTS BankAccountNumber varchar(50);
+-- The export that the print (066) embeds and the order mail (091) attaches: the order types that
+-- carry it, the customer's profile (AddZugferd) and XML attachment setting.
+ALTER TABLE tdSalesOrderTypes ADD COLUMN IF NOT EXISTS AddZugferd smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddXInvoice smallint NOT NULL DEFAULT 0;
+UPDATE tdSalesOrderTypes SET AddZugferd = -1, AddXInvoice = -1 WHERE OrderType = 4;
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS AddZugferd integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS XInvoiceAddAttachments integer NOT NULL DEFAULT 0;
 
 -- ---------------------------------------------------------------------------------------------
 -- 059 BusinessTasks.Accounting.AccountingYearClose: the year close's sessions, its state and
@@ -3819,7 +3927,7 @@ CREATE TABLE IF NOT EXISTS tdProductionOrders (ProductionOrderID integer PRIMARY
   SalesOrderPosID integer NOT NULL DEFAULT 0, ComponentUnit varchar(50), BaseUnit varchar(50), CreationDate timestamp, CreationUser varchar(50),
   DivisionNr integer NOT NULL DEFAULT 0, StateSet smallint NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp,
   StockSessionID integer NOT NULL DEFAULT 0, IsDateSimulation smallint NOT NULL DEFAULT 0, IsClosed smallint NOT NULL DEFAULT 0,
-  IsFinalized smallint NOT NULL DEFAULT 0);
+  IsFinalized smallint NOT NULL DEFAULT 0, CombinedOrderID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderStates (ProductionOrderStateID integer PRIMARY KEY, ProductionOrderID integer, StateID integer,
   Quantity numeric(19,4) NOT NULL DEFAULT 0, StateDate timestamp, CalcPrice numeric(19,4) NOT NULL DEFAULT 0, ParentStateID integer NOT NULL DEFAULT 0,
   ParentPOPosStateID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, ScrapQuantity numeric(19,4) NOT NULL DEFAULT 0,
@@ -3829,7 +3937,8 @@ CREATE TABLE IF NOT EXISTS tdProductionOrderPositions (ProductionOrderPosID inte
   ReferenceKeyID integer NOT NULL DEFAULT 0, ReferenceKeyVariantID integer NOT NULL DEFAULT 0, ReferenceKeyVersionID integer NOT NULL DEFAULT 0,
   ReferenceProductionOrderID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, ComponentPosUnit varchar(50),
   ComponentBaseQuantity numeric(19,4) NOT NULL DEFAULT 0, ExternalProduction integer NOT NULL DEFAULT 0, SupplierID integer NOT NULL DEFAULT 0,
-  ExtProductID integer NOT NULL DEFAULT 0, WorkcenterID integer NOT NULL DEFAULT 0, DescriptionText varchar(255), StateSet smallint NOT NULL DEFAULT 0);
+  ExtProductID integer NOT NULL DEFAULT 0, WorkcenterID integer NOT NULL DEFAULT 0, DescriptionText varchar(255), StateSet smallint NOT NULL DEFAULT 0,
+  ComponentPosDecimals integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStates (ProductionOrderPositionStateID integer PRIMARY KEY, ProductionOrderPosID integer,
   ProductionOrderID integer, StateID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0, StateDate timestamp, CalcPrice numeric(19,4) NOT NULL DEFAULT 0,
   ParentPosStateID integer NOT NULL DEFAULT 0, HeadStateID integer NOT NULL DEFAULT 0);
@@ -3865,7 +3974,8 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
   ('PriceMatrix', 'dorrador.BusinessTasks.Reporting.SalesBasics', 'PriceMatrix', 'dorrador.BusinessTasks.Reporting.SalesBasics.PriceMatrix')
 ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdCommissionGroups (CommissionGroupName varchar(50) PRIMARY KEY, CommissionGroupDesc varchar(255),
-  CommissionBase integer NOT NULL DEFAULT 0, CommissionDueType integer NOT NULL DEFAULT 0, CommissionRate numeric(19,4) NOT NULL DEFAULT 0);
+  CommissionBase integer NOT NULL DEFAULT 0, CommissionDueType integer NOT NULL DEFAULT 0, CommissionRate numeric(19,4) NOT NULL DEFAULT 0,
+  CommissionFactorCalcType integer NOT NULL DEFAULT 0);
 INSERT INTO tdCommissionGroups (CommissionGroupName, CommissionGroupDesc, CommissionBase, CommissionDueType, CommissionRate) VALUES
   ('AUSSEN', 'Außendienst', 1, 0, 5), ('INNEN', 'Innendienst', 0, 0, 2.5), ('SHOP', 'Webshop', 3, 0, 1)
 ON CONFLICT DO NOTHING;
@@ -3995,6 +4105,14 @@ ALTER TABLE tdPPSOrderPositions ADD COLUMN IF NOT EXISTS ComponentPosID integer 
 ALTER TABLE tdWarehouseTypes ADD COLUMN IF NOT EXISTS UseDispo smallint NOT NULL DEFAULT 0;
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES ('CalculatePPSOrderImmediatelySize',
   'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessCalculatePPSOrderImmediatelySize', 50) ON CONFLICT DO NOTHING;
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CommissionBatchStockBooking', 'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessCommissionBatchStockBooking', 50),
+  ('PPSComponentUpdate', 'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessComponentUpdate', 50),
+  ('CreateNewCommissionBatch', 'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessCreateNewCommissionBatch', 50),
+  ('RePlanWorkingTimeSlots', 'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessRePlanWorkingTimeSlots', 50),
+  ('RefreshConfirmedTimes', 'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessRefreshConfirmedTimes', 50),
+  ('CreateResourceWorkloadStats', 'dorrador.BusinessTasks.PPS.PPSOrderTools', 'dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessCreateResourceWorkloadStats', 50)
+  ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, ProductType, Stock) VALUES (11711, 'P-11711', 'Stk', 0, 10) ON CONFLICT DO NOTHING;
 INSERT INTO tdProductStockInfo (ProductID, VariantID, DivisionNr, Stock) VALUES (11711, 0, 0, 10) ON CONFLICT DO NOTHING;
 INSERT INTO tdPPSOrders (PPSOrderID, PPSOrderNumber, ProductID, OrderQuantity) VALUES (11701, 'PA-11701', 11712, 10) ON CONFLICT DO NOTHING;
@@ -4236,6 +4354,9 @@ ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS BaseUnit varchar(50);
 -- What the delete of a sales order checks first: the number range's delete rule, a linked time billing.
 ALTER TABLE tdOrderNumberRanges ADD COLUMN IF NOT EXISTS DeleteOrderMethod integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdHRMOrders (OrderID integer);
+-- The journal of deleted orders' numbers.
+CREATE TABLE IF NOT EXISTS tdOrderDeleteJournal (DeleteID integer PRIMARY KEY, NumberRange varchar(50), OrderNumber varchar(50), UserName varchar(50),
+  DeleteDate timestamp, OrderTypeDesc varchar(100), CustomerNumber varchar(50), Matchcode varchar(100), OrderSumGross numeric(19,4) NOT NULL DEFAULT 0);
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('SalesOrder', 'Save', 1, 1, 4, 'dorrador.BusinessTasks.Sales.BlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders.SaveSalesOrder'),
   ('SalesOrder', 'Save', 2, 1, 4, 'dorrador.BusinessTasks.Sales.BlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders.SaveSalesOrder'),
@@ -4298,7 +4419,7 @@ CREATE TABLE IF NOT EXISTS tdSCLogging (LogID serial PRIMARY KEY, ShopID integer
   SalesOrderRef varchar(50), LogMessage text);
 CREATE TABLE IF NOT EXISTS tdPriceListProducts (PriceListID integer NOT NULL, ProductID integer NOT NULL, VariantID integer NOT NULL DEFAULT 0,
   Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdManufacturers (ManufacturerID integer PRIMARY KEY, ManufacturerKey varchar(50), ManufacturerName varchar(100), Homepage varchar(255));
+CREATE TABLE IF NOT EXISTS tdManufacturers (ManufacturerID integer PRIMARY KEY, ManufacturerKey varchar(50), ManufacturerName varchar(100), Homepage varchar(255), PriceGroup varchar(50));
 CREATE TABLE IF NOT EXISTS tdUnits (UnitName varchar(20) PRIMARY KEY, UnitDesc varchar(100));
 ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS WebDescription text;
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS ReferenceConnectorOrderID integer NOT NULL DEFAULT 0;
@@ -4330,6 +4451,15 @@ ALTER TABLE tdPriceListProducts ADD COLUMN IF NOT EXISTS PriceID integer;
 CREATE TABLE IF NOT EXISTS tdDiscountListProducts (DiscountID integer PRIMARY KEY, DiscountListID integer, ProductID integer,
   VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0);
 INSERT INTO tdPriceLists (PriceListID, PriceListDesc) VALUES (9720, 'Preisliste 9720') ON CONFLICT DO NOTHING;
+-- 072: the prepayment text of a final invoice when its order is loaded for printing (066) or for
+-- a SmartReport (071); the representative and commission group dialogs' saves recalculate the
+-- commission factors.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('wfSysPrintVarTools.DataFunctions', 'LoadSalesOrder', 2, 1, 4, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.EventPrintLoadSalesOrder'),
+  ('SmartReport_BusinessObject', 'ReadSalesOrder', 2, 1, 4, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.EventPrintLoadSalesOrder');
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
+  ('BaseRepresentatives', 0, 1, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.CommissionBase'),
+  ('BaseCommissionGroups', 0, 1, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.CommissionBase');
 INSERT INTO tdDiscountLists (DiscountListID, DiscountListDesc) VALUES (9720, 'Rabattliste 9720') ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (9720, 'P-9720', 'Stk') ON CONFLICT DO NOTHING;
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
@@ -4387,7 +4517,7 @@ CREATE TABLE IF NOT EXISTS tdCollectiveDeliveryBatchResults (BatchID integer, Or
 -- A delivery note books the delivered quantity (State2) of its main positions; the collective
 -- invoice takes what is delivered and not yet invoiced (State2 in, State3 out).
 INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, Fincancials, StateInput, StateOutput)
-  VALUES (12, 'Sammelrechnung', 'SR', 'SalesInvoice', 1, 2, 4) ON CONFLICT (OrderType) DO NOTHING;
+  VALUES (12, 'Sammelrechnung', 'SR', 'SalesInvoice', -1, 2, 4) ON CONFLICT (OrderType) DO NOTHING;
 UPDATE tdSalesOrderTypes SET StateOutput = 2 WHERE OrderType = 3;
 ALTER TABLE tdOrderTypeContacts ADD COLUMN IF NOT EXISTS DeleteContact smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TransferContact smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdSalesOrderTypeTypes (TypeOut integer, TypeIn integer, QuantityMult integer NOT NULL DEFAULT 1);
@@ -4504,7 +4634,7 @@ INSERT INTO tdPOSPointOfSales (PointOfSaleID, PointOfSaleDesc, UserAccount, POSD
   VALUES (9460, 'Kasse 1', 'ADM', 9470, -1) ON CONFLICT DO NOTHING;
 INSERT INTO tdPOSPointOfSaleCurrencies (PointOfSaleID, CurrUnit, ImpersonalAccountPOS) VALUES (9460, 'EUR', 1600) ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, Fincancials)
-  VALUES (20, 'Kassenbeleg', 'KB', 'SalesInvoice', 1) ON CONFLICT (OrderType) DO NOTHING;
+  VALUES (20, 'Kassenbeleg', 'KB', 'SalesInvoice', -1) ON CONFLICT (OrderType) DO NOTHING;
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS POSPointOfSaleID integer NOT NULL DEFAULT 0;
 
 -- ---------------------------------------------------------------------------------------------
@@ -4599,8 +4729,6 @@ INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUE
 -- PayPal's order (Orders API v2), captured, and the order mail gets the PDFs of the coupons sold in
 -- the cart (their print layout's document).
 -- A refused payment deletes the order again, which the delete journal keeps.
-CREATE TABLE IF NOT EXISTS tdOrderDeleteJournal (DeleteID integer PRIMARY KEY, NumberRange varchar(50), OrderNumber varchar(50), UserName varchar(50),
-  DeleteDate timestamp, OrderTypeDesc varchar(100), CustomerNumber varchar(50), Matchcode varchar(100), OrderSumGross numeric(19,4) NOT NULL DEFAULT 0);
 ALTER TABLE tdWPShoppingCartPos ADD COLUMN IF NOT EXISTS SaleCouponID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SaleCouponLayoutID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS SaleCouponValue numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SaleCouponText varchar(1000);
 INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
@@ -4876,6 +5004,39 @@ INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ComponentPosTypeID, Ref
   (938401, 9384, 2, 9382, 1, 2, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, StateOutput) VALUES (9381, 'Fertigungsauftrag', 1) ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesOrderPos (OrderPosID, ProductID) VALUES (938401, 9384) ON CONFLICT DO NOTHING;
+-- A saved sales order gets, links or flags its positions' production orders; a deleted order or
+-- position deletes its untouched ones; a production state in use is not deleted.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('SalesOrder', 'Save', 2, 4, 4, 'dorrador.BusinessTasks.Manufacturing.ProductionOrders', 'dorrador.BusinessTasks.Manufacturing.ProductionOrders.ProductionOrderEvents'),
+  ('SalesOrder', 'Delete', 1, 4, 4, 'dorrador.BusinessTasks.Manufacturing.ProductionOrders', 'dorrador.BusinessTasks.Manufacturing.ProductionOrders.ProductionOrderEvents'),
+  ('SalesOrderPos', 'Delete', 1, 4, 4, 'dorrador.BusinessTasks.Manufacturing.ProductionOrders', 'dorrador.BusinessTasks.Manufacturing.ProductionOrders.ProductionOrderEvents'),
+  ('ProductionStates', 'Delete', 2, 1, 3, 'dorrador.BusinessTasks.Manufacturing.ProductionOrders', 'dorrador.BusinessTasks.Manufacturing.ProductionOrders.ProductionStateEvents');
+-- What the delete of a production order clears: its positions' times and costs (and those of
+-- their states), the serial/charge links between orders, its work plan with positions and times.
+CREATE TABLE IF NOT EXISTS tdProductionOrderPositionTimes (OrderPosTimeID integer PRIMARY KEY, ProductionOrderPosID integer NOT NULL DEFAULT 0,
+  BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0, TimeValue numeric(19,4) NOT NULL DEFAULT 0, WagePerTime numeric(19,4) NOT NULL DEFAULT 0,
+  WageTimeUnit varchar(20), CostTypeID integer NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0, IsResourceTime smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderPositionCosts (OrderPosCostID integer PRIMARY KEY, ProductionOrderPosID integer NOT NULL DEFAULT 0,
+  CostTypeID integer NOT NULL DEFAULT 0, CostValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateTimes (POPosStateTimeID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
+  PosTimeID integer NOT NULL DEFAULT 0, TimeValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateCosts (POPosStateCostID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
+  CostTypeID integer NOT NULL DEFAULT 0, CostValue numeric(19,4) NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0,
+  IsResourceCost smallint NOT NULL DEFAULT 0, IsTimeCost smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderSerialChargeReferences (SourceProductionOrderID integer NOT NULL DEFAULT 0, TargetProductionOrderID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWorkPlans (WorkPlanID integer PRIMARY KEY, ProductionOrderID integer NOT NULL DEFAULT 0, Description varchar(255),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWorkPlanPositions (WorkPlanPosID integer PRIMARY KEY, WorkPlanID integer NOT NULL DEFAULT 0,
+  ProductionOrderPosID integer NOT NULL DEFAULT 0, ResourcePlanID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWorkPlanPositionTimes (WorkPlanPosID integer NOT NULL DEFAULT 0, TimeValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionOrderPosSerialNumbers (OrderID integer NOT NULL DEFAULT 0, OrderPosID integer NOT NULL DEFAULT 0,
+  SerialNumber varchar(100));
+CREATE TABLE IF NOT EXISTS tdProductionOrderPosCharges (OrderPosChargeID integer PRIMARY KEY, OrderID integer NOT NULL DEFAULT 0,
+  OrderPosID integer NOT NULL DEFAULT 0, ChargeNumber varchar(100), Quantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductionProposalPositions (ProposalPosID integer PRIMARY KEY, ProposalID integer NOT NULL DEFAULT 0,
+  ComponentPosID integer NOT NULL DEFAULT 0, CreateProductionOrder smallint NOT NULL DEFAULT -1);
+CREATE TABLE IF NOT EXISTS tdProductionProposalStates (ProposalID integer NOT NULL DEFAULT 0, StateID integer NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, ReferenceID integer NOT NULL DEFAULT 0, ReferencePosID integer NOT NULL DEFAULT 0);
 -- A confirmation state of material positions (quantities reported on them).
 INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, IsPosState, IsConfirm) VALUES (9385, 'Material bestätigt', 3, 2, -1, -1) ON CONFLICT DO NOTHING;
 -- The plan costs of an order: material 9382 costs 2.50 a piece (cost type 9381, per unit).
