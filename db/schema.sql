@@ -353,9 +353,11 @@ CREATE TABLE tdProducts (
   ProductNumber  varchar(100),
   ProductGroup   varchar(100),
   MainSupplier   integer NOT NULL DEFAULT 0,
-  ManufacturerID integer NOT NULL DEFAULT 0
+  ManufacturerID integer NOT NULL DEFAULT 0,
+  OriginCountry  varchar(10)
 );
-CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255));
+CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255), ProductGroupDesc varchar(100),
+  InActive smallint NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- Rows: the database, its administrator and one client session as a successful login leaves
@@ -646,6 +648,7 @@ CREATE TABLE tdProductVariants (
   VariantText           text,
   IsExpired             smallint NOT NULL DEFAULT 0,
   MainVariantID         integer NOT NULL DEFAULT 0,
+  EANNumber             varchar(50),
   DimensionCombinations varchar(100)
 );
 CREATE TABLE tdDimensionCombinations (VariantID integer, DimensionID integer, DimensionValueID integer, PRIMARY KEY (VariantID, DimensionID));
@@ -1354,7 +1357,7 @@ ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CustomerNumber varchar(50), ADD
   ADD COLUMN IF NOT EXISTS CollectiveInvoiceType varchar(50), ADD COLUMN IF NOT EXISTS CreationDate timestamp,
   ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS RepresentativeNumber varchar(50);
-CREATE TABLE IF NOT EXISTS tdCustomerGroups (CustomerGroupName varchar(50) PRIMARY KEY, CustomerGroupTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdCustomerGroups (CustomerGroupName varchar(50) PRIMARY KEY, CustomerGroupTree varchar(255), CustomerGroupDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceListDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdDiscountLists (DiscountListID integer PRIMARY KEY, DiscountListDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY, ConditionDesc varchar(255));
@@ -1451,7 +1454,8 @@ ALTER TABLE tdWarehouses ADD COLUMN IF NOT EXISTS AllowNegative integer NOT NULL
   ADD COLUMN IF NOT EXISTS WarehouseType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehousePrio integer NOT NULL DEFAULT 0;
 ALTER TABLE tdProductStockInfo ADD COLUMN IF NOT EXISTS MainWarehouse integer, ADD COLUMN IF NOT EXISTS Stock numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdProductTypes (ProductTypeID integer PRIMARY KEY, ProductTypeDesc varchar(100), IsStock smallint NOT NULL DEFAULT -1);
-CREATE TABLE IF NOT EXISTS tdDivisions (DivisionID integer PRIMARY KEY, MenuText varchar(100), MenuColor varchar(50), DefaultWarehouse integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDivisions (DivisionID integer PRIMARY KEY, MenuText varchar(100), MenuColor varchar(50), DefaultWarehouse integer NOT NULL DEFAULT 0,
+  DivisionDesc varchar(100));
 INSERT INTO tdDivisions (DivisionID) VALUES (1) ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdWarehouseTypes (WarehouseTypeID integer PRIMARY KEY, WarehouseTypeDesc varchar(100),
   HasStocks smallint NOT NULL DEFAULT -1, Blocked smallint NOT NULL DEFAULT 0, WithSubWarehouses integer NOT NULL DEFAULT 0);
@@ -1833,7 +1837,7 @@ ALTER TABLE tdOpenItemsCredMain ADD COLUMN IF NOT EXISTS DivisionNr integer NOT 
   ADD COLUMN IF NOT EXISTS SumInvoicedCashDiscountable numeric(19,4) NOT NULL DEFAULT 0;
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierGroup varchar(50), ADD COLUMN IF NOT EXISTS IsPaymentBlocked smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdBaseNumberFormats ADD COLUMN IF NOT EXISTS NumberDigits integer NOT NULL DEFAULT 0;
-CREATE TABLE IF NOT EXISTS tdSupplierGroups (SupplierGroupName varchar(50) PRIMARY KEY, SupplierGroupTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupplierGroups (SupplierGroupName varchar(50) PRIMARY KEY, SupplierGroupTree varchar(255), SupplierGroupDesc varchar(100));
 ALTER TABLE tdBankDataS ADD COLUMN IF NOT EXISTS BankCollection smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdCollectionTypes (CollectionTypeID varchar(50) PRIMARY KEY, PaymentAllowed smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPaymentBaseData (BaseDataName varchar(100), DivisionNr integer, BaseDataValue varchar(255),
@@ -1855,7 +1859,7 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
 ALTER TABLE tdWPPages ADD COLUMN IF NOT EXISTS ShowInMenu smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsIntranetPage smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CheckRights smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ShowCondition integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS MenuAction varchar(100);
-CREATE TABLE IF NOT EXISTS tdSalesOrderPos (OrderPosID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdSalesOrderPos (OrderPosID integer PRIMARY KEY, NoTurnover smallint NOT NULL DEFAULT 0, PriceDecimals integer NOT NULL DEFAULT 2);
 ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS OrderID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosVariants (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0);
@@ -1891,10 +1895,10 @@ INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, ProductID, Quantity) VALUES (9
 -- ---------------------------------------------------------------------------------------------
 -- 016: sales statistics details with the groups they were booked under; the procedure
 -- spwfStatSalesReorg rebuilds the customer-group totals from a start period.
-CREATE TABLE IF NOT EXISTS tdStatSalesDetail (StatID integer PRIMARY KEY, SalesPeriod integer, CustomerID integer NOT NULL DEFAULT 0,
+CREATE TABLE IF NOT EXISTS tdStatSalesDetail (StatID integer PRIMARY KEY, SalesPeriod integer, CustomerID integer NOT NULL DEFAULT 0, OrderPosCombID integer NOT NULL DEFAULT 0,
   ProductID integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0, CustomerGroup varchar(50), ProductGroup varchar(50),
   RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, Turnover numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdStatSalesCustomerGroups (CustomerGroup varchar(50), SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+CREATE TABLE IF NOT EXISTS tdStatSalesCustomerGroups (CustomerGroup varchar(50), SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1, CombinationsMark smallint NOT NULL DEFAULT 0,
   Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Revenue numeric(19,4) NOT NULL DEFAULT 0);
 CREATE OR REPLACE FUNCTION spwfStatSalesReorg(lStartPeriod integer) RETURNS void LANGUAGE sql AS $$
   DELETE FROM tdStatSalesCustomerGroups WHERE SalesPeriod >= lStartPeriod;
@@ -1907,7 +1911,7 @@ INSERT INTO tdStatSalesDetail (StatID, SalesPeriod, CustomerID, CustomerGroup, T
 -- 090: monthly sales budgets per customer and the sales statistics of the year before.
 CREATE TABLE IF NOT EXISTS tdBudgetSalesCustomers (CustomerID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdStatSalesCustomers (CustomerID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+CREATE TABLE IF NOT EXISTS tdStatSalesCustomers (CustomerID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer, CombinationsMark smallint NOT NULL DEFAULT 0,
   Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Revenue numeric(19,4) NOT NULL DEFAULT 0);
 INSERT INTO tdPeriods (Period) SELECT 2024000 + m FROM generate_series(1, 12) m ON CONFLICT DO NOTHING;
 INSERT INTO tdStatSalesCustomers (CustomerID, SalesPeriod, Turnover) VALUES (12212, 2023003, 750) ON CONFLICT DO NOTHING;
@@ -3845,3 +3849,68 @@ INSERT INTO tdProductCatalogs (CatalogID, CatalogTree) VALUES (948, '0948.') ON 
 INSERT INTO tdProductCatalogProducts (CatalogID, ProductID) VALUES (948, 9481) ON CONFLICT DO NOTHING;
 INSERT INTO tdProductProducts (MainProductID, SubProductID, RelationType) SELECT 9481, 9471, 1
   WHERE NOT EXISTS (SELECT 1 FROM tdProductProducts WHERE MainProductID=9481 AND SubProductID=9471);
+
+-- ---------------------------------------------------------------------------------------------
+-- 130 BusinessTasks.Reporting.PurchaseStat, 136 Reporting.SalesStat, 039 ChiefInfo: the purchase
+-- statistics details (one row a booked purchase position), the totals per product, product
+-- group, supplier, supplier group and period (sales: per product, product group, representative
+-- and representative group beside 016's customer and customer-group totals), the budgets the
+-- reports compare with, and the views per division and per position variant.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdStatPurchaseDetail (StatID integer PRIMARY KEY, OrderID integer, OrderPosID integer, PurchaseDate timestamp,
+  PurchasePeriod integer, SupplierID integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0,
+  SupplierGroup varchar(50), ProductGroup varchar(100), RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatPurchaseProducts (ProductID integer, PurchasePeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatPurchaseProductGroups (ProductGroup varchar(100), PurchasePeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatPurchaseSuppliers (SupplierID integer, PurchasePeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatPurchaseSupplierGroups (SupplierGroup varchar(50), PurchasePeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0);
+CREATE OR REPLACE VIEW vwStatPurchaseDivisions AS SELECT DivisionNr, PurchasePeriod, SUM(Quantity) AS Quantity, SUM(Turnover) AS Turnover
+  FROM tdStatPurchaseDetail GROUP BY DivisionNr, PurchasePeriod;
+CREATE TABLE IF NOT EXISTS tdBudgetPurchaseDivisions (DivisionNr integer NOT NULL DEFAULT 1, PurchasePeriod integer,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetPurchaseProducts (ProductID integer, DivisionNr integer NOT NULL DEFAULT 1, PurchasePeriod integer,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetPurchaseProductGroups (ProductGroup varchar(100), DivisionNr integer NOT NULL DEFAULT 1, PurchasePeriod integer,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetPurchaseSuppliers (SupplierID integer, DivisionNr integer NOT NULL DEFAULT 1, PurchasePeriod integer,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetPurchaseSupplierGroups (SupplierGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, PurchasePeriod integer,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatSalesProducts (ProductID integer, SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  CombinationsMark smallint NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0,
+  Revenue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatSalesProductGroups (ProductGroup varchar(100), SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  CombinationsMark smallint NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0,
+  Revenue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatSalesRepresentatives (RepresentativeID integer, SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  CombinationsMark smallint NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0,
+  Revenue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatSalesRepresentativeGroups (RepresentativeGroup varchar(50), SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  CombinationsMark smallint NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0,
+  Revenue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE OR REPLACE VIEW vwStatSalesDivisions AS SELECT DivisionNr, SalesPeriod, CombinationsMark, SUM(Quantity) AS Quantity,
+  SUM(Turnover) AS Turnover, SUM(Revenue) AS Revenue FROM tdStatSalesDetail GROUP BY DivisionNr, SalesPeriod, CombinationsMark;
+-- A position with variants counts per variant (its share of the position's quantity), one without as itself (MainVariantID 0).
+CREATE OR REPLACE VIEW vwStatSalesVariants AS SELECT d.SalesPeriod, d.DivisionNr, d.CombinationsMark, d.CustomerID, d.CustomerGroup,
+  d.ProductGroup, d.OrderPosID, d.OrderPosCombID, d.ProductID AS PosProductID, CASE WHEN pv.MainVariantID <> 0 THEN pv.MainVariantID ELSE COALESCE(v.VariantID, 0) END AS MainVariantID, pv.VariantDesc,
+  COALESCE(v.Quantity, d.Quantity) AS Quantity,
+  CASE WHEN v.VariantID IS NULL OR d.Quantity = 0 THEN d.Turnover ELSE d.Turnover * v.Quantity / d.Quantity END AS Turnover,
+  CASE WHEN v.VariantID IS NULL OR d.Quantity = 0 THEN d.Revenue ELSE d.Revenue * v.Quantity / d.Quantity END AS Revenue
+  FROM tdStatSalesDetail d LEFT JOIN tdSalesOrderPosVariants v ON v.OrderPosID = d.OrderPosID LEFT JOIN tdProductVariants pv ON pv.VariantID = v.VariantID;
+CREATE TABLE IF NOT EXISTS tdBudgetSalesDivisions (DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+  TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetSalesProducts (ProductID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+  TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetSalesProductGroups (ProductGroup varchar(100), DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+  TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetSalesCustomerGroups (CustomerGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+  TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetSalesRepresentatives (RepresentativeID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+  TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetSalesRepresentativeGroups (RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+  TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);

@@ -406,9 +406,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			// keeps mark 1 rows, or mark 2 rows when chkSplitSets is set. The two marks are never
 			// counted together.
 			if (XmlFunctions.gsGetXMLText(sParams, "chkSplitSets", "").bIsNullOrEmpty())
-				sClause = DataTools.gsClauseAnd(sClause, "(tdSub.CombinationsMark=0 OR tdSub.CombinationsMark=1 OR tdSub.CombinationsMark IS NULL)");
+				sClause += " AND (tdSub.CombinationsMark=0 OR tdSub.CombinationsMark=1 OR tdSub.CombinationsMark IS NULL)";
 			else
-				sClause = DataTools.gsClauseAnd(sClause, "(tdSub.CombinationsMark=0 OR tdSub.CombinationsMark=2 OR tdSub.CombinationsMark IS NULL)");
+				sClause += " AND (tdSub.CombinationsMark=0 OR tdSub.CombinationsMark=2 OR tdSub.CombinationsMark IS NULL)";
 			
 			// Without chkAllDivisions, only the client's own division is counted.
 			if (XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "").bIsNullOrEmpty())
