@@ -3914,3 +3914,42 @@ CREATE TABLE IF NOT EXISTS tdBudgetSalesRepresentatives (RepresentativeID intege
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdBudgetSalesRepresentativeGroups (RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+-- 016 ReorgStat's purchase run: the purchase totals rebuilt from the details from a start period.
+CREATE OR REPLACE FUNCTION spwfStatPurchaseReorg(lStartPeriod integer) RETURNS void LANGUAGE sql AS $$
+  DELETE FROM tdStatPurchaseProducts WHERE PurchasePeriod >= lStartPeriod;
+  DELETE FROM tdStatPurchaseProductGroups WHERE PurchasePeriod >= lStartPeriod;
+  DELETE FROM tdStatPurchaseSuppliers WHERE PurchasePeriod >= lStartPeriod;
+  DELETE FROM tdStatPurchaseSupplierGroups WHERE PurchasePeriod >= lStartPeriod;
+  INSERT INTO tdStatPurchaseProducts (ProductID, PurchasePeriod, DivisionNr, Quantity, Turnover) SELECT ProductID, PurchasePeriod, DivisionNr,
+    SUM(Quantity), SUM(Turnover) FROM tdStatPurchaseDetail WHERE PurchasePeriod >= lStartPeriod GROUP BY ProductID, PurchasePeriod, DivisionNr;
+  INSERT INTO tdStatPurchaseProductGroups (ProductGroup, PurchasePeriod, DivisionNr, Quantity, Turnover) SELECT ProductGroup, PurchasePeriod, DivisionNr,
+    SUM(Quantity), SUM(Turnover) FROM tdStatPurchaseDetail WHERE PurchasePeriod >= lStartPeriod GROUP BY ProductGroup, PurchasePeriod, DivisionNr;
+  INSERT INTO tdStatPurchaseSuppliers (SupplierID, PurchasePeriod, DivisionNr, Quantity, Turnover) SELECT SupplierID, PurchasePeriod, DivisionNr,
+    SUM(Quantity), SUM(Turnover) FROM tdStatPurchaseDetail WHERE PurchasePeriod >= lStartPeriod GROUP BY SupplierID, PurchasePeriod, DivisionNr;
+  INSERT INTO tdStatPurchaseSupplierGroups (SupplierGroup, PurchasePeriod, DivisionNr, Quantity, Turnover) SELECT SupplierGroup, PurchasePeriod, DivisionNr,
+    SUM(Quantity), SUM(Turnover) FROM tdStatPurchaseDetail WHERE PurchasePeriod >= lStartPeriod GROUP BY SupplierGroup, PurchasePeriod, DivisionNr;
+$$;
+-- Report data of the year 2019 (issue 26's tests): products 2600011/2600012 of group G26, bought from
+-- suppliers 2600001/2600002 (group L26) and sold to customers 12211/12212; the first sales
+-- position was delivered in two colour variants.
+INSERT INTO tdPeriods (Period, PeriodDesc) SELECT 2019000 + m, 'Periode ' || m FROM generate_series(1, 12) m ON CONFLICT DO NOTHING;
+INSERT INTO tdProductGroups (ProductGroupName, ProductGroupTree, ProductGroupDesc) VALUES ('G26', '26', 'Gruppe 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdSupplierGroups (SupplierGroupName, SupplierGroupTree, SupplierGroupDesc) VALUES ('L26', '26', 'Lieferanten 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, Name1, ProductGroup, BaseUnit) VALUES (2600011, 'P-26011', 'Kabel', 'Kabel', 'G26', 'Stk'),
+  (2600012, 'P-26012', 'Stecker', 'Stecker', 'G26', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, Matchcode, Name1) VALUES (2600001, 'Lief A', 'Lieferant A'), (2600002, 'Lief B', 'Lieferant B') ON CONFLICT DO NOTHING;
+INSERT INTO tdSuppliers (SupplierID, SupplierNumber, AddressID, SupplierGroup) VALUES (2600001, '26001', 2600001, 'L26'),
+  (2600002, '26002', 2600002, 'L26') ON CONFLICT DO NOTHING;
+INSERT INTO tdStatPurchaseDetail (StatID, OrderPosID, PurchaseDate, PurchasePeriod, SupplierID, ProductID, SupplierGroup, ProductGroup, Quantity, Turnover) VALUES
+  (2600001, 2600201, '2019-01-10', 2019001, 2600001, 2600011, 'L26', 'G26', 2, 20), (2600002, 2600202, '2019-01-10', 2019001, 2600002, 2600011, 'L26', 'G26', 3, 36),
+  (2600003, 2600203, '2019-02-05', 2019002, 2600001, 2600012, 'L26', 'G26', 1, 50) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductVariants (VariantID, ProductID, VariantDesc) VALUES (2600021, 2600011, 'rot'), (2600022, 2600011, 'blau') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderPosVariants (OrderPosID, VariantID, Quantity) SELECT 2600101, v, q FROM (VALUES (2600021, 3), (2600022, 1)) x(v, q)
+  WHERE NOT EXISTS (SELECT 1 FROM tdSalesOrderPosVariants WHERE OrderPosID = 2600101);
+INSERT INTO tdStatSalesDetail (StatID, OrderPosID, SalesDate, SalesPeriod, CustomerID, ProductID, CustomerGroup, ProductGroup, Quantity, Turnover, Revenue) VALUES
+  (2600001, 2600101, '2019-01-15', 2019001, 12211, 2600011, 'Fachhandel', 'G26', 4, 40, 10),
+  (2600002, 2600102, '2019-02-20', 2019002, 12212, 2600012, 'Industrie', 'G26', 1, 100, 30) ON CONFLICT DO NOTHING;
+INSERT INTO tdStatSalesProducts (ProductID, SalesPeriod, Quantity, Turnover, Revenue) SELECT p, s, q, t, r
+  FROM (VALUES (2600011, 2019001, 4, 40, 10), (2600012, 2019002, 1, 100, 30)) x(p, s, q, t, r) WHERE NOT EXISTS (SELECT 1 FROM tdStatSalesProducts WHERE ProductID = 2600011);
+INSERT INTO tdStatSalesCustomerGroups (CustomerGroup, SalesPeriod, Quantity, Turnover, Revenue) SELECT g, s, q, t, r
+  FROM (VALUES ('Fachhandel', 2019001, 4, 40, 10), ('Industrie', 2019002, 1, 100, 30)) x(g, s, q, t, r) WHERE NOT EXISTS (SELECT 1 FROM tdStatSalesCustomerGroups WHERE SalesPeriod = 2019001);

@@ -1,0 +1,68 @@
+using static TestSession;
+using dorrador.BusinessTasks.Base.DataReorg;
+using dorrador.BusinessTasks.Reporting.wfIRptInterface;
+using dorrador.Sys.Data;
+using Xunit;
+
+// Issue 26: report rows of tsReportingPage run as the report viewer runs them (caption, header,
+// page count, first page, footers) on the 2019 data of db/schema.sql's section "130 ... 039".
+public class ReportRows26Tests
+{
+    const string Year2019 = "<cboCompareValues>0</cboCompareValues><cboYear>2019</cboYear><cboPeriodFrom>2019001</cboPeriodFrom><cboPeriodTo>2019012</cboPeriodTo>";
+
+    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog)
+    {
+        IRptInterface oRpt = goReport(oClientInfo, sReport);
+        string sParams = "<DlgParams><REPORT>" + sReport + "</REPORT>" + sDialog + "</DlgParams>";
+        string sInfo = "", sRepeat = "";
+        Assert.NotNull(oRpt.gsGetRptCaption(oClientInfo, sParams));
+        Assert.NotNull(oRpt.goGetRptHeader(oClientInfo, sParams));
+        Assert.True(oRpt.glGetRptPageCount(oClientInfo, sParams, ref sInfo) >= 1, sReport);
+        Recordset rs = oRpt.grsGetRptBody(oClientInfo, sParams, 1);
+        oRpt.goGetRptFooter(oClientInfo, sParams, ref sRepeat);
+        return rs;
+    }
+
+    // 130 purchase statistics: 016's purchase reorg builds the totals from the details, and the
+    // product, product-group, supplier, division and day reports sum them per row.
+    [Fact]
+    public void PurchaseStatisticsReportsSumTheReorganisedTotals()
+    {
+        var oClientInfo = goSession();
+        Assert.True(ReorgStat.gbReorgPurchaseStat(oClientInfo, 2019001, true, true, false), oClientInfo.oErrors.sErrText());
+        var rs = mrsRun(oClientInfo, "PurchaseTurnoverProducts", Year2019 + "<cboOrder>p.ProductNumber</cboOrder>");
+        Assert.Equal(new[] { "P-26011", "P-26012" }, gasColumn(rs, "ProductNumber"));
+        Assert.Equal(new[] { "5", "1" }, gasColumn(rs, "SumQuantity"));
+        Assert.Equal(new[] { "56", "50" }, gasColumn(rs, "SumTurnover"));
+        rs = mrsRun(oClientInfo, "TurnoverSuppliers", Year2019 + "<cboOrder>c.SupplierNumber</cboOrder>");
+        Assert.Equal(new[] { "Lief A", "Lief B" }, gasColumn(rs, "Matchcode"));
+        Assert.Equal(new[] { "70", "36" }, gasColumn(rs, "SumTurnover"));
+        rs = mrsRun(oClientInfo, "TurnoverProGr", Year2019 + "<cboOrder>p.ProductGroupName</cboOrder>");
+        Assert.Equal(new[] { "Gruppe 26" }, gasColumn(rs, "ProductGroupDesc"));
+        Assert.Equal(new[] { "106" }, gasColumn(rs, "SumTurnover"));
+        Assert.Equal(new[] { "106" }, gasColumn(mrsRun(oClientInfo, "PurchaseTurnoverDivisions", Year2019 + "<cboOrder>c.DivisionID</cboOrder>"), "SumTurnover"));
+        rs = mrsRun(oClientInfo, "PurchaseTurnoverDays", Year2019 + "<cboOrder>0</cboOrder>");
+        Assert.Equal(new[] { "56", "50" }, gasColumn(rs, "DayValue"));
+        Assert.Equal(new[] { "56", "106" }, gasColumn(rs, "SumYear"));
+    }
+
+    // 136 sales statistics: products, customer groups, divisions and the variants of a position
+    // (its turnover shared by the variants' quantities).
+    [Fact]
+    public void SalesStatisticsReportsSumPerProductGroupDivisionAndVariant()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "TurnoverProducts", Year2019 + "<cboOrder>p.ProductNumber</cboOrder>");
+        Assert.Equal(new[] { "P-26011", "P-26012" }, gasColumn(rs, "ProductNumber"));
+        Assert.Equal(new[] { "40", "100" }, gasColumn(rs, "SumTurnover"));
+        rs = mrsRun(oClientInfo, "TurnoverCustGr", Year2019 + "<cboOrder>p.CustomerGroupName</cboOrder>");
+        Assert.Equal(new[] { "Fachhandel", "Industrie" }, gasColumn(rs, "CustomerGroupName"));
+        Assert.Equal(new[] { "25", "30" }, gasColumn(rs, "RevenuePercent"));
+        rs = mrsRun(oClientInfo, "TurnoverDivisions", Year2019 + "<cboOrder>c.DivisionID</cboOrder>");
+        Assert.Equal(new[] { "140" }, gasColumn(rs, "SumTurnover"));
+        Assert.Equal(new[] { "40" }, gasColumn(rs, "SumRevenue"));
+        rs = mrsRun(oClientInfo, "TurnoverProductVariants", Year2019 + "<cboOrder>1</cboOrder>");
+        Assert.Equal(new[] { "rot", "blau", "keine Variante" }, gasColumn(rs, "VariantDesc"));
+        Assert.Equal(new[] { "30", "10", "100" }, gasColumn(rs, "TurnOver"));
+    }
+}
