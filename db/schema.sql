@@ -586,8 +586,9 @@ CREATE TABLE tsChangeLog (
 );
 CREATE TABLE tsChangeLogValues (LogID integer, FieldName varchar(100), ValueOld varchar(4000), ValueNew varchar(4000));
 CREATE TABLE tsAddressEntities (EntityName varchar(100) PRIMARY KEY, AddressIDField varchar(100));
-CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY);
-CREATE TABLE IF NOT EXISTS tdCustomers (CustomerID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY, VisitGroupID integer);
+CREATE TABLE IF NOT EXISTS tdCustomers (CustomerID integer PRIMARY KEY, OrderCycle integer, OrderCycleDelayDate timestamp, SalesDistrictID integer,
+  TourID integer, OrderCycleDelayDateText varchar(255), LastActivity timestamp);
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0;
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Name1 varchar(255);
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Name2 varchar(255);
@@ -1290,15 +1291,20 @@ ON CONFLICT DO NOTHING;
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS AddressNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdLeads (LeadID integer PRIMARY KEY, AddressID integer, LeadNumber varchar(50), FirstContactDate timestamp,
   LeadDesc varchar(255), LeadSource integer, LeadState integer, Result integer NOT NULL DEFAULT 0, OpportunityID integer,
-  RepresentativeID integer, TransferDate timestamp, MemoText text);
+  RepresentativeID integer, TransferDate timestamp, MemoText text, NextDueDate timestamp, UserName varchar(50), PartnerID integer,
+  SenderPartnerID integer, LostCompetitorID integer, LostCompetitorText text, LostReasonText text, Priority integer NOT NULL DEFAULT 0,
+  LastContactDate timestamp, CreationDate timestamp, ChangeDate timestamp);
 CREATE TABLE IF NOT EXISTS tdLeadSources (SourceID integer PRIMARY KEY, SourceDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdLeadStates (StateID integer PRIMARY KEY, StateDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdCompetitors (CompetitorID integer PRIMARY KEY, AddressID integer);
 CREATE TABLE IF NOT EXISTS tdLeadCompetitors (LeadID integer, CompetitorID integer);
-CREATE TABLE IF NOT EXISTS tdRepresentatives (RepresentativeID integer PRIMARY KEY, AddressID integer);
+CREATE TABLE IF NOT EXISTS tdRepresentatives (RepresentativeID integer PRIMARY KEY, AddressID integer, MatchcodeAdd varchar(100),
+  CommissionGroup varchar(50), CommissionFactor numeric(19,4) NOT NULL DEFAULT 0, Division integer NOT NULL DEFAULT 0, InActive smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPartners (PartnerID integer PRIMARY KEY, AddressID integer);
-CREATE TABLE IF NOT EXISTS tdLeadTransfers (LeadID integer, PartnerID integer, TransferDate timestamp, TransferState integer);
-CREATE TABLE IF NOT EXISTS tdSalesOpportunities (OpportunityID integer PRIMARY KEY, OpportunityDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdLeadTransfers (LeadID integer, PartnerID integer, TransferDate timestamp, TransferState integer, Result integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOpportunities (OpportunityID integer PRIMARY KEY, OpportunityDesc varchar(255), OpportunityDescText text,
+  AccessFlag integer NOT NULL DEFAULT 0, ChangeDate timestamp, Completed smallint NOT NULL DEFAULT 0, CRMProjectID integer, ProjectID integer,
+  LossReason varchar(50), LossReasonText text, OrderID integer, SalesPhaseID integer);
 INSERT INTO tdAddresses (AddressID, Matchcode, AddressNumber) VALUES (12401, 'Kunde A', '12401'), (12402, 'Kunde B', '12402'),
   (12403, 'Vertreter V', '12403'), (12404, 'Partner P', '12404') ON CONFLICT DO NOTHING;
 INSERT INTO tdLeadSources VALUES (1, 'Messe') ON CONFLICT DO NOTHING;
@@ -2243,7 +2249,7 @@ CREATE OR REPLACE FUNCTION spwfGetNextNumberRangeNumber(sNumberRange varchar, lF
 $$;
 INSERT INTO tdOrderNumberRanges (NumberRange, NumberInitials, DelimiterChar) VALUES ('SalesOffer', 'AN', '-'), ('SalesOrder', 'AB', '-'),
   ('SalesDelivery', 'LS', '-'), ('SalesInvoice', 'RE', '-') ON CONFLICT DO NOTHING;
-CREATE TABLE IF NOT EXISTS tdSalesOrders (OrderID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdSalesOrders (OrderID integer PRIMARY KEY, TourID integer, SalesDistrictID integer, OrderTypeInitials varchar(10));
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS OrderNumber varchar(50), ADD COLUMN IF NOT EXISTS OrderType integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CustomerNumber varchar(50), ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS Name1 varchar(255),
@@ -3151,7 +3157,7 @@ CREATE TABLE IF NOT EXISTS tdSalesContacts (ContactID integer PRIMARY KEY, Conta
 CREATE TABLE IF NOT EXISTS tdSalesContactTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(255), IsVisit integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSalesContactTopics (TopicID integer PRIMARY KEY, TopicDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdSalesContactResults (ResultID integer PRIMARY KEY, ResultDesc varchar(255));
-CREATE TABLE IF NOT EXISTS tdVisits (VisitID integer PRIMARY KEY, SalesContactID integer);
+CREATE TABLE IF NOT EXISTS tdVisits (VisitID integer PRIMARY KEY, SalesContactID integer, IsPlanned smallint NOT NULL DEFAULT 0, NextVisitDate timestamp);
 INSERT INTO tdSalesContactTypes (TypeID, TypeDesc, IsVisit) VALUES (9791, 'Besuch', -1) ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesContactResults (ResultID, ResultDesc) VALUES (9791, 'Auftrag') ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesContacts (ContactID, ContactDate, ContactDesc, ContactType, ContactResult) VALUES
@@ -3665,7 +3671,7 @@ ALTER TABLE tdSalesOpportunities ADD COLUMN IF NOT EXISTS OrderSum numeric(19,4)
   ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS OpportunityDate timestamp, ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS OrderSumInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddressID integer, ADD COLUMN IF NOT EXISTS RepresentativeID integer,
   ADD COLUMN IF NOT EXISTS CustomerID integer, ADD COLUMN IF NOT EXISTS SalesContactID integer NOT NULL DEFAULT 0;
-CREATE TABLE IF NOT EXISTS tdSalesOpportunityRatings (RatingID integer PRIMARY KEY, RatingDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdSalesOpportunityRatings (RatingID integer PRIMARY KEY, RatingDesc varchar(100), RatingValue numeric(19,4) NOT NULL DEFAULT 0);
 INSERT INTO tdSalesOpportunityRatings (RatingID, RatingDesc) VALUES (1, 'Warm') ON CONFLICT DO NOTHING;
 -- 104's serial mail (tsServerProcesses 'SendSerieMail') to a static target group: the group, its
 -- manually added addresses, the activity with its mail and the recipients it records.
@@ -3953,3 +3959,42 @@ INSERT INTO tdStatSalesProducts (ProductID, SalesPeriod, Quantity, Turnover, Rev
   FROM (VALUES (2600011, 2019001, 4, 40, 10), (2600012, 2019002, 1, 100, 30)) x(p, s, q, t, r) WHERE NOT EXISTS (SELECT 1 FROM tdStatSalesProducts WHERE ProductID = 2600011);
 INSERT INTO tdStatSalesCustomerGroups (CustomerGroup, SalesPeriod, Quantity, Turnover, Revenue) SELECT g, s, q, t, r
   FROM (VALUES ('Fachhandel', 2019001, 4, 40, 10), ('Industrie', 2019002, 1, 100, 30)) x(g, s, q, t, r) WHERE NOT EXISTS (SELECT 1 FROM tdStatSalesCustomerGroups WHERE SalesPeriod = 2019001);
+
+-- ---------------------------------------------------------------------------------------------
+-- 125 BusinessTasks.Reporting.CRMSalesLists, 124 CRMMainLists: sales districts and tours of the
+-- customers, visit groups with their intervals, loss reasons and sales phases of opportunities,
+-- CRM sales projects, representative groups, the states of a lead's transfer to a partner
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdSalesDistricts (SalesDistrictID integer PRIMARY KEY, SalesDistrictDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdTours (TourID integer PRIMARY KEY, TourDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdVisitsInterval (VisitIntervalID integer PRIMARY KEY, IntervalDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdVisitGroups (VisitGroupID integer PRIMARY KEY, VisitGroupDesc varchar(100), VisitIntervalID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdLossReasons (LossReasonName varchar(50) PRIMARY KEY, LossReasonDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSalesOpportunitySalesPhases (PhaseID integer PRIMARY KEY, PhaseDesc varchar(100), PhaseValue numeric(19,4) NOT NULL DEFAULT 0,
+  PhaseRatingValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCRMSalesProjects (ProjectID integer PRIMARY KEY, ProjectNumber varchar(50), ProjectDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdRepresentativeGroups (RepresentativeGroupName varchar(50) PRIMARY KEY, RepresentativeGroupTree varchar(255),
+  RepresentativeGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdLeadTransferStates (StateID integer PRIMARY KEY, StateDesc varchar(100));
+-- 122/125/135: projects (of a customer, in a group and a state) and the products booked on them.
+CREATE TABLE IF NOT EXISTS tdProjects (ProjectID integer PRIMARY KEY, ProjectNumber varchar(50), Matchcode varchar(100), CustomerID integer,
+  DivisionNr integer NOT NULL DEFAULT 1, ProjectGroup varchar(50), ProjectState varchar(50), ProjectManager varchar(50), StartDate timestamp,
+  EndDate timestamp, IsCompleted smallint NOT NULL DEFAULT 0, InActive smallint NOT NULL DEFAULT 0, Memo text, MemoText text);
+CREATE TABLE IF NOT EXISTS tdProjectGroups (ProjectGroupName varchar(50) PRIMARY KEY, ProjectGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdProjectStates (ProjectStateName varchar(50) PRIMARY KEY, ProjectStateDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdProjectOrderPos (ProjectID integer, OrderID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0);
+-- Issue 26's CRM list data: customers 2600031/2600032 in sales district and tour 2601, the first
+-- in visit group 2601 (every 14 days); two opportunities lost for price, one for delivery time.
+INSERT INTO tdSalesDistricts VALUES (2601, 'Bezirk Nord') ON CONFLICT DO NOTHING;
+INSERT INTO tdTours VALUES (2601, 'Tour Nord') ON CONFLICT DO NOTHING;
+INSERT INTO tdVisitsInterval VALUES (2601, '14 Tage') ON CONFLICT DO NOTHING;
+INSERT INTO tdVisitGroups VALUES (2601, 'Besuchsgruppe 26', 2601) ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, Name1, City, VisitGroupID) VALUES (2600031, 'A-26031', 'Nordkunde', 'Nordkunde GmbH', 'Kiel', 2601),
+  (2600032, 'A-26032', 'Nordhandel', 'Nordhandel KG', 'Husum', NULL) ON CONFLICT DO NOTHING;
+INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID, SalesDistrictID, TourID) VALUES (2600031, 'K-26031', 2600031, 2601, 2601),
+  (2600032, 'K-26032', 2600032, 2601, 2601) ON CONFLICT DO NOTHING;
+INSERT INTO tdLossReasons VALUES ('PREIS26', 'Preis zu hoch'), ('ZEIT26', 'Lieferzeit') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOpportunities (OpportunityID, OpportunityDesc, AddressID, DivisionNr, Completed, LossReason) VALUES
+  (2600041, 'Anfrage 1', 2600031, 1, -1, 'PREIS26'), (2600042, 'Anfrage 2', 2600031, 1, -1, 'PREIS26'), (2600043, 'Anfrage 3', 2600032, 1, -1, 'ZEIT26')
+  ON CONFLICT DO NOTHING;

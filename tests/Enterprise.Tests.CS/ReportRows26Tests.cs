@@ -65,4 +65,23 @@ public class ReportRows26Tests
         Assert.Equal(new[] { "rot", "blau", "keine Variante" }, gasColumn(rs, "VariantDesc"));
         Assert.Equal(new[] { "30", "10", "100" }, gasColumn(rs, "TurnOver"));
     }
+
+    // 125 CRM sales lists: the customers of a sales district and of a tour, the members of a
+    // visit group (an address without one is left out), and lost opportunities per loss reason.
+    [Fact]
+    public void CrmSalesListsGroupCustomersByDistrictTourVisitGroupAndLossReason()
+    {
+        var oClientInfo = goSession();
+        const string sOrder = "<cboOrder>tdCustomers.CustomerNumber</cboOrder>";
+        var rs = mrsRun(oClientInfo, "DistrictsCustsList", sOrder);
+        Assert.Equal(new[] { "K-26031", "K-26032" }, gasColumn(rs, "CustomerNumber"));
+        Assert.Equal(new[] { "2601", "2601" }, gasColumn(rs, "RptGroupSalesDistrictID"));
+        Assert.Equal(new[] { "Kiel", "Husum" }, gasColumn(mrsRun(oClientInfo, "ToursCustsList", sOrder), "City"));
+        rs = mrsRun(oClientInfo, "VisitGroupMembers", "<cboVisitGroup>2601</cboVisitGroup>");
+        Assert.Equal(new[] { "A-26031" }, gasColumn(rs, "AddressNumber"));
+        Assert.Equal(new[] { "Bezirk Nord" }, gasColumn(rs, "SalesDistrictDesc"));
+        rs = mrsRun(oClientInfo, "OpportunitiesLossReason", "");
+        Assert.Equal(new[] { "Preis zu hoch", "Lieferzeit" }, gasColumn(rs, "LossReasonDesc"));
+        Assert.Equal(new[] { "2", "1" }, gasColumn(rs, "LossCount"));
+    }
 }
