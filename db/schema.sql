@@ -1429,8 +1429,10 @@ CREATE TABLE IF NOT EXISTS tdPaymentDebtBatchPos (PosID integer PRIMARY KEY);
 ALTER TABLE tdPaymentDebtBatchPos ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD COLUMN IF NOT EXISTS OpenItemChanged smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdTransferAccounting (TransferID integer PRIMARY KEY, ItemType integer, ItemID integer, TransferStatus smallint NOT NULL DEFAULT 0,
   DivisionNr integer, BookingDate timestamp, ExternalID varchar(255), UserName varchar(50), CreationDate timestamp);
-CREATE TABLE IF NOT EXISTS tdTransferAccountingBatches (BatchID integer PRIMARY KEY, DivisionNr integer, TransferType integer, UserName varchar(50), CreationDate timestamp);
-CREATE TABLE IF NOT EXISTS tdTransferAccountingBatchItems (BatchItemID integer PRIMARY KEY, BatchID integer, TransferID integer, TransferStatus smallint);
+CREATE TABLE IF NOT EXISTS tdTransferAccountingBatches (BatchID integer PRIMARY KEY, DivisionNr integer, TransferType integer, UserName varchar(50), CreationDate timestamp,
+  BatchDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdTransferAccountingBatchItems (BatchItemID integer PRIMARY KEY, BatchID integer, TransferID integer, TransferStatus smallint,
+  TransferDate timestamp, ErrorMessage text);
 CREATE TABLE IF NOT EXISTS tdTransferAccountingFileGroups (FileGroupID integer PRIMARY KEY, DivisionNr integer, CreationDate timestamp, CreationUser varchar(50),
   FileGroupShortDesc varchar(20), FileGroupDesc varchar(255), ApplicationID integer, BatchID integer);
 CREATE TABLE IF NOT EXISTS tdTransferAccountingFiles (FileID integer PRIMARY KEY, FileGroupID integer, FileName varchar(255), "binary" smallint NOT NULL DEFAULT 0,
@@ -2063,27 +2065,37 @@ INSERT INTO tsTempPPSScheduling (UserInitials, PPSJournalID, PPSOrderPosID, Time
 -- Purchase orders
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS CurrencyUnit varchar(10),
   ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MinOrderValue numeric(19,4) NOT NULL DEFAULT 0;
-CREATE TABLE IF NOT EXISTS tdPurchaseOrderTypes (OrderType integer PRIMARY KEY, TypeDesc varchar(100), MenuPosition integer NOT NULL DEFAULT 0,
-  Edition integer NOT NULL DEFAULT 0, WarehouseStock integer NOT NULL DEFAULT 0, IsBlanketOrder smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderTypes (OrderType integer PRIMARY KEY, TypeDesc varchar(100), MenuPosition integer NOT NULL DEFAULT 0, StateOutput integer NOT NULL DEFAULT 0,
+  Edition integer NOT NULL DEFAULT 0, WarehouseStock integer NOT NULL DEFAULT 0, IsBlanketOrder smallint NOT NULL DEFAULT 0, IsOffer smallint NOT NULL DEFAULT 0,
+  NumberRange varchar(50));
 CREATE TABLE IF NOT EXISTS tdPurchaseOrders (OrderID integer PRIMARY KEY, OrderNumber varchar(50), OrderType integer NOT NULL DEFAULT 0, OrderTypeDesc varchar(100),
   SupplierID integer NOT NULL DEFAULT 0, SupplierNumber varchar(50), Matchcode varchar(100), Taxation integer NOT NULL DEFAULT 0, CurrUnit varchar(10),
   CurrRate numeric(19,8) NOT NULL DEFAULT 1, OrderDate timestamp, BookingDate timestamp, DeliveryDate timestamp, DivisionNr integer NOT NULL DEFAULT 0,
   UserName varchar(50), ProjectID integer NOT NULL DEFAULT 0, DefaultWarehouse integer NOT NULL DEFAULT 0, ReferenceText varchar(255),
   ReferenceOrderID integer NOT NULL DEFAULT 0, ReferenceOrderNumber varchar(50), ApprovalID integer NOT NULL DEFAULT 0, ApprovalLevelID integer NOT NULL DEFAULT 0,
   OrderSum numeric(19,4) NOT NULL DEFAULT 0, TaxSum numeric(19,4) NOT NULL DEFAULT 0, OrderSumGross numeric(19,4) NOT NULL DEFAULT 0,
-  OrderCompleted smallint NOT NULL DEFAULT 0, MemoText text);
+  OrderCompleted smallint NOT NULL DEFAULT 0, MemoText text,
+  BookingPeriod integer, Completed smallint NOT NULL DEFAULT 0, OrderCompleted1 smallint NOT NULL DEFAULT 0, ManualOrderState integer NOT NULL DEFAULT 0,
+  CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0, Country varchar(10), DeliveryDateConfirmation timestamp,
+  MainReferenceNumber varchar(50), OrderTypeInitials varchar(10), PriceType integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0,
+  SupplierGroup varchar(50), InvoiceJournal integer, TransferAccounting smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPos (OrderPosID integer PRIMARY KEY, OrderID integer NOT NULL DEFAULT 0, PosIndex integer NOT NULL DEFAULT 0,
   PosNumber varchar(20), PosType integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0, ProductNumber varchar(100), Name1 varchar(255), Name2 varchar(255),
   PurchaseNumber varchar(100), PosText text, Quantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50),
   BaseUnit varchar(50), UnitConversion numeric(19,8) NOT NULL DEFAULT 1, Price numeric(19,4) NOT NULL DEFAULT 0, PriceUnit numeric(19,4) NOT NULL DEFAULT 0,
   Discount numeric(19,4) NOT NULL DEFAULT 0, PosTotal numeric(19,4) NOT NULL DEFAULT 0, TaxKey integer NOT NULL DEFAULT 0, DeliveryDate timestamp,
-  ProjectID integer NOT NULL DEFAULT 0, ReferencePosID integer NOT NULL DEFAULT 0, MainPosID integer NOT NULL DEFAULT 0, PPSOrderID integer NOT NULL DEFAULT 0);
+  ProjectID integer NOT NULL DEFAULT 0, ReferencePosID integer NOT NULL DEFAULT 0, MainPosID integer NOT NULL DEFAULT 0, PPSOrderID integer NOT NULL DEFAULT 0,
+  PPSOrderPosID integer NOT NULL DEFAULT 0, ProductionOrderPosStateID integer NOT NULL DEFAULT 0, CostCenter integer NOT NULL DEFAULT 0,
+  CostObjective integer NOT NULL DEFAULT 0, CountDeliveryDateChange integer NOT NULL DEFAULT 0, DeliveryDateConfirmationText varchar(255),
+  DeliveryRequestDate timestamp, PriceS numeric(19,4) NOT NULL DEFAULT 0, DiscountS numeric(19,4) NOT NULL DEFAULT 0,
+  InternalTurnover numeric(19,4) NOT NULL DEFAULT 0, ProductGroup varchar(100), PurchaseAccountID integer NOT NULL DEFAULT 0, WarehouseID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVar (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   BaseQuantity numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosRef (OrderPosID integer, ReferenceID integer NOT NULL DEFAULT 0, ReferenceType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderTax (OrderID integer, TaxKey integer NOT NULL DEFAULT 0, TaxRate numeric(19,4) NOT NULL DEFAULT 0,
   NetAmount numeric(19,4) NOT NULL DEFAULT 0, TaxAmount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (OrderID, TaxKey));
-CREATE TABLE IF NOT EXISTS tdPurchaseOrderPayments (OrderID integer, PaymentCondition integer NOT NULL DEFAULT 0, CreditCard varchar(50));
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderPayments (OrderID integer, PaymentCondition integer NOT NULL DEFAULT 0, CreditCard varchar(50),
+  IsDefault smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderApprovals (ApprovalID integer PRIMARY KEY, MinOrderSum numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderApprovalLevels (ApprovalID integer, LevelID integer, PRIMARY KEY (ApprovalID, LevelID));
 CREATE TABLE IF NOT EXISTS tsTempDispoProductPlanning (OrderPosID integer, ProductID integer, BaseQuantity numeric(19,4), UserName varchar(50));
@@ -3998,3 +4010,39 @@ INSERT INTO tdLossReasons VALUES ('PREIS26', 'Preis zu hoch'), ('ZEIT26', 'Liefe
 INSERT INTO tdSalesOpportunities (OpportunityID, OpportunityDesc, AddressID, DivisionNr, Completed, LossReason) VALUES
   (2600041, 'Anfrage 1', 2600031, 1, -1, 'PREIS26'), (2600042, 'Anfrage 2', 2600031, 1, -1, 'PREIS26'), (2600043, 'Anfrage 3', 2600032, 1, -1, 'ZEIT26')
   ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 129 BusinessTasks.Reporting.PurchaseOrders: the main positions and taxes of a purchase order,
+-- the order states, the price-request journal, external production orders with their positions
+-- and stock sessions
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderMainPos (MainPositionID integer PRIMARY KEY, InitialOrderID integer, State integer NOT NULL DEFAULT 0,
+  State1 integer NOT NULL DEFAULT 0, State2 integer NOT NULL DEFAULT 0, State3 integer NOT NULL DEFAULT 0, Completed smallint NOT NULL DEFAULT 0,
+  Completed1 smallint NOT NULL DEFAULT 0, Completed2 smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderTaxes (OrderID integer, TaxKey varchar(20), TaxRate numeric(19,4) NOT NULL DEFAULT 0,
+  TaxBase numeric(19,4) NOT NULL DEFAULT 0, TaxValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderStates (StateID integer PRIMARY KEY, StateDesc varchar(100), TransferAccounting smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPriceRequestJournal (RequestID integer PRIMARY KEY, OrderID integer);
+CREATE TABLE IF NOT EXISTS tdExternalProductionOrders (OrderID integer PRIMARY KEY, OrderNumber varchar(50), OrderDesc varchar(255), OrderDate timestamp,
+  DivisionNr integer NOT NULL DEFAULT 1, Completed smallint NOT NULL DEFAULT 0, ManualStockFlag smallint NOT NULL DEFAULT 0, PurchaseOrderID integer,
+  PurchaseOrderPosID integer, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdExternalProductionOrderPos (OrderPosID integer PRIMARY KEY, OrderID integer, ProductID integer, Unit varchar(50),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, DeliveryQuantity numeric(19,4) NOT NULL DEFAULT 0, IsExternalProviding smallint NOT NULL DEFAULT 0,
+  ShowProviding smallint NOT NULL DEFAULT 0, PPSOrderPosID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdExternalProductionOrderSessions (OrderID integer, StockSessionID integer);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVariants (OrderPosID integer, OrderID integer, VariantID integer NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSOrderDeleteJournal (PPSOrderID integer PRIMARY KEY, PPSOrderNumber varchar(50), MainPPSOrderID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSOrderDeleteJournalPos (PPSOrderID integer, PPSOrderPosID integer);
+-- Issue 26's purchase orders in 2019: an order (type 2601, output state 1) to supplier 26001 with
+-- two positions, an invoice (type 2602, output state 4) from supplier 26002 with its tax row.
+INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput, Fincancials) VALUES (2601, 'Bestellung 26', 1, 0), (2602, 'Rechnung 26', 4, -1)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Matchcode, CurrUnit, DivisionNr, BookingDate, BookingPeriod,
+  OrderSum, TaxSum, OrderSumGross, OrderState) VALUES (2600051, 'B-26051', 2601, 2600001, '26001', 'Lief A', 'EUR', 1, '2019-01-10', 2019001, 70, 13.3, 83.3, 1),
+  (2600052, 'R-26052', 2602, 2600002, '26002', 'Lief B', 'EUR', 1, '2019-01-11', 2019001, 36, 6.84, 42.84, 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseOrderPos (OrderPosID, OrderID, PosIndex, ProductID, ProductNumber, Name1, Quantity, BaseQuantity, Unit, Price, PosTotal, InternalTurnover) VALUES
+  (2600201, 2600051, 1, 2600011, 'P-26011', 'Kabel', 2, 2, 'Stk', 10, 20, 20), (2600203, 2600051, 2, 2600012, 'P-26012', 'Stecker', 1, 1, 'Stk', 50, 50, 50),
+  (2600202, 2600052, 1, 2600011, 'P-26011', 'Kabel', 3, 3, 'Stk', 12, 36, 36) ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseOrderTaxes (OrderID, TaxKey, TaxRate, TaxBase, TaxValue) SELECT 2600052, '1', 19, 36, 6.84
+  WHERE NOT EXISTS (SELECT 1 FROM tdPurchaseOrderTaxes WHERE OrderID = 2600052);

@@ -84,4 +84,21 @@ public class ReportRows26Tests
         Assert.Equal(new[] { "Preis zu hoch", "Lieferzeit" }, gasColumn(rs, "LossReasonDesc"));
         Assert.Equal(new[] { "2", "1" }, gasColumn(rs, "LossCount"));
     }
+
+    // 129 purchase order lists: the order journal lists the orders (output states 1, 3, 7) of the
+    // suppliers asked for with their positions' turnover; the invoice journal one row a tax key
+    // of the invoices (output state 4) of the year.
+    [Fact]
+    public void PurchaseOrderJournalsListOrdersAndInvoiceTaxes()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "OrderJournal", "<cboPrintMode>1</cboPrintMode><txtSupplierFromExt>26001</txtSupplierFromExt>" +
+            "<txtSupplierToExt>26002</txtSupplierToExt><cboOrder>1</cboOrder>");
+        Assert.Equal(new[] { "2600051" }, gasColumn(rs, "EntityPurchaseOrders"));
+        Assert.Equal(new[] { "70" }, gasColumn(rs, "InternalTurnover"));
+        rs = mrsRun(oClientInfo, "InvoiceJournal", "<cboPrintMode>1</cboPrintMode><cboYear>2019</cboYear>");
+        Assert.Equal(new[] { "R-26052" }, gasColumn(rs, "OrderNumber"));
+        Assert.Equal(new[] { "36" }, gasColumn(rs, "TaxBase"));
+        Assert.Equal(new[] { "42.84" }, gasColumn(rs, "SumGross"));
+    }
 }
