@@ -691,13 +691,14 @@ CREATE TABLE IF NOT EXISTS tdPeriods (Period integer PRIMARY KEY, PeriodDesc var
 CREATE TABLE IF NOT EXISTS tsUserPreferences (Preference varchar(255), UserName varchar(50), PrefValue text, PRIMARY KEY (Preference, UserName));
 CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY);
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Name1 varchar(100);
-CREATE TABLE IF NOT EXISTS tdSuppliers (SupplierID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdSuppliers (SupplierID integer PRIMARY KEY, MatchcodeAdd varchar(100));
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierNumber varchar(50);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0;
 -- 053: cost centres and objectives, cost booking sessions and positions, their cost postings
 CREATE TABLE IF NOT EXISTS tdBaseNumberFormats (EntityName varchar(100) PRIMARY KEY);
 ALTER TABLE tdBaseNumberFormats ADD COLUMN IF NOT EXISTS NumberPrefix varchar(20);
-CREATE TABLE IF NOT EXISTS tdImpersonalAccounts (AccountID integer PRIMARY KEY, AccountNumber varchar(20), AccountDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdImpersonalAccounts (AccountID integer PRIMARY KEY, AccountNumber varchar(20), AccountDesc varchar(100),
+  CostCenter integer NOT NULL DEFAULT 0);
 CREATE TABLE tdCostCenter (CostCenterID integer PRIMARY KEY, CostCenterNumber varchar(20));
 CREATE TABLE tdCostObjectives (CostObjectiveID integer PRIMARY KEY, CostObjectiveNumber varchar(20));
 CREATE TABLE tdCostBookingSessions (SessionID serial PRIMARY KEY, SessionDesc varchar(255), CostType integer, UserName varchar(50),
@@ -833,6 +834,7 @@ CREATE TABLE tdProductCustomers (
   PriceDecimals integer NOT NULL DEFAULT -1,
   CurrUnit      varchar(10),
   CustomerUnit  varchar(50),
+  PriceDate     timestamp,
   PRIMARY KEY (CustomerID, ProductID)
 );
 CREATE TABLE tdProductCustomerPrices (
@@ -4046,3 +4048,24 @@ INSERT INTO tdPurchaseOrderPos (OrderPosID, OrderID, PosIndex, ProductID, Produc
   (2600202, 2600052, 1, 2600011, 'P-26011', 'Kabel', 3, 3, 'Stk', 12, 36, 36) ON CONFLICT DO NOTHING;
 INSERT INTO tdPurchaseOrderTaxes (OrderID, TaxKey, TaxRate, TaxBase, TaxValue) SELECT 2600052, '1', 19, 36, 6.84
   WHERE NOT EXISTS (SELECT 1 FROM tdPurchaseOrderTaxes WHERE OrderID = 2600052);
+
+-- ---------------------------------------------------------------------------------------------
+-- 122 BusinessTasks.Reporting.BaseLists (and 108's optional entity fields): product sets and
+-- their parts, customers' product variants, document catalogs, EU VAT number checks with their
+-- error codes, business partners' tax kinds, industry sectors, product relation usages
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tsEntityOptionalFields (EntityName varchar(50), FieldName varchar(255), FieldDesc varchar(100),
+  DefaultWidth integer NOT NULL DEFAULT 0, PosIndex integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductCombinations (ComponentID integer PRIMARY KEY, MainProductID integer, SubProductID integer, ProductID integer,
+  VersionID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), DrawingNumber varchar(100), DescriptionText text,
+  Status integer NOT NULL DEFAULT 0, ChangeReason varchar(255), CreationDate timestamp, ChangeDate timestamp);
+CREATE TABLE IF NOT EXISTS tdProductCustomerVariants (CustomerID integer, VariantID integer, CustomerVariantDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdDocumentCatalogs (CatalogID integer PRIMARY KEY, CatalogDesc varchar(255), CatalogTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdDocumentCatalogDocuments (CatalogID integer, DocumentID integer);
+CREATE TABLE IF NOT EXISTS tdEUVATCheck (CustomerID integer, SupplierID integer, EUVATNumber varchar(50), TaxEUCountry varchar(10), EUVATErrorCode integer,
+  CheckDate timestamp);
+CREATE TABLE IF NOT EXISTS tdEUVATErrorCode (CodeID integer PRIMARY KEY, Description varchar(255));
+CREATE TABLE IF NOT EXISTS tdTaxBusinessPartners (TaxID integer PRIMARY KEY, TaxDesc varchar(100), SalesTax smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdIndustrySectorGroups (IndustryGroupName varchar(50) PRIMARY KEY, IndustryGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdIndustrySectors (SectorID integer PRIMARY KEY, SectorName varchar(100), GroupName varchar(50));
+CREATE TABLE IF NOT EXISTS tdProductUsages (ProductUsageID integer PRIMARY KEY, ProductUsageDesc varchar(100));
