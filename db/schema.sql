@@ -588,7 +588,7 @@ CREATE TABLE tsChangeLogValues (LogID integer, FieldName varchar(100), ValueOld 
 CREATE TABLE tsAddressEntities (EntityName varchar(100) PRIMARY KEY, AddressIDField varchar(100));
 CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY, VisitGroupID integer);
 CREATE TABLE IF NOT EXISTS tdCustomers (CustomerID integer PRIMARY KEY, OrderCycle integer, OrderCycleDelayDate timestamp, SalesDistrictID integer,
-  TourID integer, OrderCycleDelayDateText varchar(255), LastActivity timestamp);
+  TourID integer, OrderCycleDelayDateText varchar(255), LastActivity timestamp, PrintVariants integer NOT NULL DEFAULT 0);
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0;
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Name1 varchar(255);
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Name2 varchar(255);
@@ -2263,7 +2263,8 @@ CREATE OR REPLACE FUNCTION spwfGetNextNumberRangeNumber(sNumberRange varchar, lF
 $$;
 INSERT INTO tdOrderNumberRanges (NumberRange, NumberInitials, DelimiterChar) VALUES ('SalesOffer', 'AN', '-'), ('SalesOrder', 'AB', '-'),
   ('SalesDelivery', 'LS', '-'), ('SalesInvoice', 'RE', '-') ON CONFLICT DO NOTHING;
-CREATE TABLE IF NOT EXISTS tdSalesOrders (OrderID integer PRIMARY KEY, TourID integer, SalesDistrictID integer, OrderTypeInitials varchar(10));
+CREATE TABLE IF NOT EXISTS tdSalesOrders (OrderID integer PRIMARY KEY, TourID integer, SalesDistrictID integer, OrderTypeInitials varchar(10),
+  CustomerGroup varchar(50));
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS OrderNumber varchar(50), ADD COLUMN IF NOT EXISTS OrderType integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CustomerNumber varchar(50), ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS Name1 varchar(255),
@@ -3344,9 +3345,11 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
 -- tdPrintFormMembers of a member type) and the cells of each section (tdPrintFormsMemberContent);
 -- form 6601 prints sales order 6601.
 CREATE TABLE IF NOT EXISTS tdPrintForms (FormID integer PRIMARY KEY, FormDesc varchar(255), PageSize varchar(100), Margins varchar(100),
+  DivisionNr integer, InActive smallint NOT NULL DEFAULT 0,
   Params text, PageDisplayParams varchar(50), EmbedFontsInPDF smallint NOT NULL DEFAULT 0, PDFBackGroundDoc integer NOT NULL DEFAULT 0,
   PDFAppendDoc integer NOT NULL DEFAULT 0, PDFBackGroundDocFirstPage integer NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdPrintFormMembers (MemberID integer PRIMARY KEY, MemberTypeID integer NOT NULL DEFAULT 0, MemberDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdPrintFormMembers (MemberID integer PRIMARY KEY, MemberTypeID integer NOT NULL DEFAULT 0, MemberDesc varchar(255),
+  CreationDate timestamp, UserInitials varchar(50));
 CREATE TABLE IF NOT EXISTS tdPrintFormsSettings (FormID integer, MemberID integer, Sequence integer NOT NULL DEFAULT 0, PageDisplayParams varchar(50));
 INSERT INTO tdPrintForms (FormID, FormDesc, PageSize, Margins, Params) VALUES (6601, 'Auftragsbestätigung', 'A4;21;29,7', '2;1,5;1;1;cm', '')
   ON CONFLICT DO NOTHING;
@@ -4069,3 +4072,19 @@ CREATE TABLE IF NOT EXISTS tdTaxBusinessPartners (TaxID integer PRIMARY KEY, Tax
 CREATE TABLE IF NOT EXISTS tdIndustrySectorGroups (IndustryGroupName varchar(50) PRIMARY KEY, IndustryGroupDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdIndustrySectors (SectorID integer PRIMARY KEY, SectorName varchar(100), GroupName varchar(50));
 CREATE TABLE IF NOT EXISTS tdProductUsages (ProductUsageID integer PRIMARY KEY, ProductUsageDesc varchar(100));
+
+-- ---------------------------------------------------------------------------------------------
+-- 118 BusinessTasks.PrintServices: which forms print for a document (gsGetFormsToPrint): per
+-- entity, order type and print type, limited to customers, a customer group, a print group, a
+-- division, a user or a collection type. Issue 26's sales order 2600061 of customer group
+-- Fachhandel prints form 6601; form 2600081 is for the group Industrie.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdPrintVariantsConfig (JobID integer PRIMARY KEY, EntityName varchar(50), OrderTypeID integer NOT NULL DEFAULT 0,
+  PrintType varchar(20), FormID integer NOT NULL DEFAULT 0, SmartReportID integer NOT NULL DEFAULT 0, PrintInfoText varchar(255),
+  IsNegativ smallint NOT NULL DEFAULT 0, IsOptional smallint NOT NULL DEFAULT 0, UserInitials varchar(50), DivisionID integer, CustomerGroup varchar(50),
+  PrintGroupID integer NOT NULL DEFAULT 0, CustomerFrom integer, CustomerTo integer, CollectionType varchar(50));
+INSERT INTO tdPrintForms (FormID, FormDesc) VALUES (2600081, 'Auftrag Industrie') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, CustomerNumber, CustomerGroup, DivisionNr, CurrUnit) VALUES
+  (2600061, '2600061', 2, 12211, 'K-12211', 'Fachhandel', 1, 'EUR') ON CONFLICT DO NOTHING;
+INSERT INTO tdPrintVariantsConfig (JobID, EntityName, OrderTypeID, PrintType, FormID, CustomerGroup) VALUES
+  (2600071, 'SalesOrders', 2, 'Direct', 6601, 'Fachhandel'), (2600072, 'SalesOrders', 2, 'Direct', 2600081, 'Industrie') ON CONFLICT DO NOTHING;

@@ -1,7 +1,8 @@
 ''' <summary>
-''' A PDF document built from HTML pages, background and appended documents.
-''' Written on PDFsharp: the HTML is laid out as text (paragraphs, line breaks, table rows in
-''' columns) on pages of the set size and margins (cm).
+''' Stand-in for the HTML-to-PDF renderer that the print engine called (a renderer is not rebuilt
+''' here): a PDF document built from HTML pages, background and appended documents, written on
+''' PDFsharp. The HTML is laid out as plain text lines (paragraphs, line breaks, table rows in
+''' columns) on pages of the set size and margins (cm); styles, images and layout are not rendered.
 ''' </summary>
 Public Class PDFDocument
 

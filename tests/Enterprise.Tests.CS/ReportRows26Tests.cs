@@ -1,5 +1,6 @@
 using static TestSession;
 using dorrador.BusinessTasks.Base.DataReorg;
+using dorrador.BusinessTasks.PrintServices;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
 using Xunit;
@@ -100,5 +101,21 @@ public class ReportRows26Tests
         Assert.Equal(new[] { "R-26052" }, gasColumn(rs, "OrderNumber"));
         Assert.Equal(new[] { "36" }, gasColumn(rs, "TaxBase"));
         Assert.Equal(new[] { "42.84" }, gasColumn(rs, "SumGross"));
+    }
+
+    // 118: the forms to print for a sales order are those configured for its order type and its
+    // customer group; the imported form's sections are written with the user who created them.
+    [Fact]
+    public void FormsToPrintFollowTheCustomerGroupAndImportedSectionsKeepTheirCreator()
+    {
+        var oClientInfo = goSession();
+        Assert.Equal("6601", ToolFunctions.gsGetFormsToPrint(oClientInfo, "2600061", "Sales"));
+        DataMethods2.glDBDelete(oClientInfo, "tdPrintFormsSettings", "FormID IN (SELECT FormID FROM tdPrintForms WHERE FormDesc='Import 26')");
+        DataMethods2.glDBDelete(oClientInfo, "tdPrintForms", "FormDesc='Import 26'");
+        var oXML = new dorrador.Sys.Xml.XmlDocument();
+        Assert.True(oXML.loadXML(Form.gsFormExport(oClientInfo, 6601)));
+        Assert.True(Form.gbFormImport(oClientInfo, oXML, 0, false, "Import 26"));
+        string sMembers = "MemberID IN (SELECT s.MemberID FROM tdPrintFormsSettings s INNER JOIN tdPrintForms f ON f.FormID=s.FormID WHERE f.FormDesc='Import 26')";
+        Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdPrintFormMembers", sMembers + " AND UserInitials='ADM'"));
     }
 }
