@@ -1463,7 +1463,8 @@ ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS AllowNegative integer NOT NULL D
 ALTER TABLE tdWarehouses ADD COLUMN IF NOT EXISTS AllowNegative integer NOT NULL DEFAULT 2,
   ADD COLUMN IF NOT EXISTS WarehouseType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehousePrio integer NOT NULL DEFAULT 0;
 ALTER TABLE tdProductStockInfo ADD COLUMN IF NOT EXISTS MainWarehouse integer, ADD COLUMN IF NOT EXISTS Stock numeric(19,4) NOT NULL DEFAULT 0;
-CREATE TABLE IF NOT EXISTS tdProductTypes (ProductTypeID integer PRIMARY KEY, ProductTypeDesc varchar(100), IsStock smallint NOT NULL DEFAULT -1);
+CREATE TABLE IF NOT EXISTS tdProductTypes (ProductTypeID integer PRIMARY KEY, ProductTypeDesc varchar(100), IsStock smallint NOT NULL DEFAULT -1,
+  IsResourceList smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdDivisions (DivisionID integer PRIMARY KEY, MenuText varchar(100), MenuColor varchar(50), DefaultWarehouse integer NOT NULL DEFAULT 0,
   DivisionDesc varchar(100));
 INSERT INTO tdDivisions (DivisionID) VALUES (1) ON CONFLICT DO NOTHING;
@@ -4088,3 +4089,47 @@ INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, Customer
   (2600061, '2600061', 2, 12211, 'K-12211', 'Fachhandel', 1, 'EUR') ON CONFLICT DO NOTHING;
 INSERT INTO tdPrintVariantsConfig (JobID, EntityName, OrderTypeID, PrintType, FormID, CustomerGroup) VALUES
   (2600071, 'SalesOrders', 2, 'Direct', 6601, 'Fachhandel'), (2600072, 'SalesOrders', 2, 'Direct', 2600081, 'Industrie') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- Issue 26: the reporting page rows of the reports nothing named yet: 041's HRM lists, 045's
+-- coupon lists (built into the sales-order assembly), 119's purchase blanket orders, 114's
+-- order-mailing log, 129's completed purchase orders
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('Contracts', 'dorrador.BusinessTasks.Reporting.HRM', 'Contracts', 'dorrador.BusinessTasks.Reporting.HRM.Contracts'),
+  ('EmployeeBaseDataSheet', 'dorrador.BusinessTasks.Reporting.HRM', 'EmployeeBaseDataSheet', 'dorrador.BusinessTasks.Reporting.HRM.EmployeeBaseDataSheet'),
+  ('EmployeeBatchNumbers', 'dorrador.BusinessTasks.Reporting.HRM', 'EmployeeBatchNumbers', 'dorrador.BusinessTasks.Reporting.HRM.EmployeeBatchNumbers'),
+  ('EmployeeCheck', 'dorrador.BusinessTasks.Reporting.HRM', 'EmployeeCheck', 'dorrador.BusinessTasks.Reporting.HRM.EmployeeCheck'),
+  ('EmployeeObligationFields', 'dorrador.BusinessTasks.Reporting.HRM', 'EmployeeObligationFields', 'dorrador.BusinessTasks.Reporting.HRM.EmployeeObligationFields'),
+  ('EmployeeStates', 'dorrador.BusinessTasks.Reporting.HRM', 'EmployeeStates', 'dorrador.BusinessTasks.Reporting.HRM.EmployeeStates'),
+  ('Employees', 'dorrador.BusinessTasks.Reporting.HRM', 'Employees', 'dorrador.BusinessTasks.Reporting.HRM.Employees'),
+  ('HiringTimes', 'dorrador.BusinessTasks.Reporting.HRM', 'HiringTimes', 'dorrador.BusinessTasks.Reporting.HRM.HiringTimes'),
+  ('HiringTimesTimeModel', 'dorrador.BusinessTasks.Reporting.HRM', 'HiringTimesTimeModel', 'dorrador.BusinessTasks.Reporting.HRM.HiringTimesTimeModel'),
+  ('PersonalCalculationResults', 'dorrador.BusinessTasks.Reporting.HRM', 'PersonalCalculationResults', 'dorrador.BusinessTasks.Reporting.HRM.PersonalCalculationResults'),
+  ('CouponList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponList'),
+  ('CouponAddressList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponAddressList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponAddressList'),
+  ('CouponUsedList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponUsedList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponUsedList'),
+  ('CouponSalesOrderList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponSalesOrderList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponSalesOrderList'),
+  ('PurchaseBlanketOrder', 'dorrador.BusinessTasks.Purchase.BlanketOrders', 'RptBlanketOrder', 'dorrador.BusinessTasks.Purchase.BlanketOrders.RptBlanketOrder'),
+  ('PurchaseOpenBlanketOrders', 'dorrador.BusinessTasks.Purchase.BlanketOrders', 'RptOpenBlanketOrders', 'dorrador.BusinessTasks.Purchase.BlanketOrders.RptOpenBlanketOrders'),
+  ('OrderMailingLog', 'dorrador.BusinessTasks.PrintServices.OrderMailing', 'OrderMailingLog', 'dorrador.BusinessTasks.PrintServices.OrderMailing.OrderMailingLog'),
+  ('PurchaseOrdersCompleted', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'PurchaseOrdersCompleted', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.PurchaseOrdersCompleted')
+ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 043 BusinessTasks.Reporting.ManufacturingBaseLists: the server process that collects, per
+-- user, the bills of material a part goes into (directly or through other bills), which the
+-- report FinalProductUsage lists. Issue 26's cable 2600011 is in the bill of harness 2600093,
+-- which is in the bill of device 2600094.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tsTempComponentProductUsage (UserInitials varchar(50), ComponentID integer, IsDirectIn smallint NOT NULL DEFAULT 0);
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES ('FinalProductUsage',
+  'dorrador.BusinessTasks.Reporting.ManufacturingBaseLists', 'dorrador.BusinessTasks.Reporting.ManufacturingBaseLists.ProcessFinalProductUsage', 20)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsResourceList) VALUES (2601, 'Baugruppe 26', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, ProductType, BaseUnit) VALUES (2600093, 'P-26093', 'Kabelbaum', 2601, 'Stk'),
+  (2600094, 'P-26094', 'Gerät', 2601, 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponents (ComponentID, ComponentNumber, ProductID, VariantID, DescriptionText) VALUES (2600093, 'S-26093', 2600093, 0, 'Stückliste Kabelbaum'),
+  (2600094, 'S-26094', 2600094, 0, 'Stückliste Gerät') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponentPos (ComponentPosID, ComponentID, PosIndex, ComponentPosTypeID, ReferenceKeyID, ReferenceKeyVariantID, Quantity) VALUES
+  (2600093, 2600093, 1, 1, 2600011, 0, 3), (2600094, 2600094, 1, 1, 2600093, 0, 1) ON CONFLICT DO NOTHING;

@@ -259,6 +259,7 @@ namespace SqlServer
                 case "SPACE": return "REPEAT(' ', " + R(kids) + ")";
                 case "CHARINDEX": return "STRPOS(" + A(1) + ", " + A(0) + ")";
                 case "STR": return "LPAD(CAST(ROUND(" + A(0) + ", " + (a.Count > 2 ? A(2) : "0") + ") AS text), " + (a.Count > 1 ? A(1) : "10") + ")";
+                case "IIF": return "CASE WHEN " + A(0) + " THEN " + A(1) + " ELSE " + A(2) + " END";
                 case "ISNUMERIC": return "CASE WHEN CAST(" + A(0) + " AS text) ~ '^\\s*[-+]?[0-9]*\\.?[0-9]+\\s*$' THEN 1 ELSE 0 END";
                 case "COUNT": return "CAST(COUNT(" + R(kids) + ") AS integer)";       // T-SQL's COUNT is an int
                 case "CAST":

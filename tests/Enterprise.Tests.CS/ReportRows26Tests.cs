@@ -3,6 +3,7 @@ using dorrador.BusinessTasks.Base.DataReorg;
 using dorrador.BusinessTasks.PrintServices;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
+using dorrador.Sys.Main;
 using Xunit;
 
 // Issue 26: report rows of tsReportingPage run as the report viewer runs them (caption, header,
@@ -117,5 +118,22 @@ public class ReportRows26Tests
         Assert.True(Form.gbFormImport(oClientInfo, oXML, 0, false, "Import 26"));
         string sMembers = "MemberID IN (SELECT s.MemberID FROM tdPrintFormsSettings s INNER JOIN tdPrintForms f ON f.FormID=s.FormID WHERE f.FormDesc='Import 26')";
         Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdPrintFormMembers", sMembers + " AND UserInitials='ADM'"));
+    }
+
+    // 043: the server process (by its tsServerProcesses row) collects the bills a part goes into,
+    // directly and through another bill; the report lists them with the direct one marked.
+    [Fact]
+    public void FinalProductUsageProcessCollectsTheBillsAPartGoesInto()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='FinalProductUsage'");
+        int lCount = 0, lItem = 0;
+        bool bEnd = false;
+        Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "FinalProductUsage", "2600011", ref lCount));
+        while (!bEnd) Assert.True(ServerProcess.gbProcessItems(oClientInfo, "FinalProductUsage", ref bEnd, ref lItem));
+        Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, "FinalProductUsage", false));
+        var rs = mrsRun(oClientInfo, "FinalProductUsage", "<cboOrder>tdComponents.ComponentNumber</cboOrder>");
+        Assert.Equal(new[] { "S-26093", "S-26094" }, gasColumn(rs, "ComponentNumber"));
+        Assert.Equal(new[] { "-1", "0" }, gasColumn(rs, "HIDDENIsDirectIn"));
     }
 }
