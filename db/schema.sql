@@ -1963,7 +1963,8 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
 -- the leads of the Leadlists report page (tsReportingPage) in a position block.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdSmartReports (ReportID int PRIMARY KEY, ReportDesc varchar(255), ReportWidth numeric(10,2),
-  ReportHeight numeric(10,2), DefaultFormat int DEFAULT 0, LanguageSelection int DEFAULT 0, ReportName varchar(100), PrintPages int DEFAULT 0);
+  ReportHeight numeric(10,2), DefaultFormat int DEFAULT 0, LanguageSelection int DEFAULT 0, ReportName varchar(100), PrintPages int DEFAULT 0,
+  ReportGroup int NOT NULL DEFAULT 0, ShowInMenu smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSmartReportSectionTypes (TypeID int PRIMARY KEY, TypeDesc varchar(100), FixSortIndex int DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSmartReportSections (SectionID int PRIMARY KEY, ReportID int, SectionDesc varchar(255),
   SectionHeight numeric(10,2), PosIndex int DEFAULT 0, SectionType int, ParentSectionID int DEFAULT 0, DataSource varchar(255),
@@ -4133,3 +4134,26 @@ INSERT INTO tdComponents (ComponentID, ComponentNumber, ProductID, VariantID, De
   (2600094, 'S-26094', 2600094, 0, 'Stückliste Gerät') ON CONFLICT DO NOTHING;
 INSERT INTO tdComponentPos (ComponentPosID, ComponentID, PosIndex, ComponentPosTypeID, ReferenceKeyID, ReferenceKeyVariantID, Quantity) VALUES
   (2600093, 2600093, 1, 1, 2600011, 0, 3), (2600094, 2600094, 1, 1, 2600093, 0, 1) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 066 FrontendApp.Print, 139 Reporting.WebPortal: the handlers joined by their system events: the
+-- smart reports an entity's menus offer (EntityMethod/BuildMenuCombo), the custom and smart
+-- reports under the workplace tree's report node (Workplace_Permissions/MainTree), the timer that
+-- fills the web-portal log's country codes. Issue 26's smart report 2600101 is in the context
+-- menu of the sales orders and in the report menu; its group 2601 is empty.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdSmartReportAppCalls (ReportID integer, EntityName varchar(50), ShowInContextMenu smallint NOT NULL DEFAULT 0,
+  ShowInDataMenu smallint NOT NULL DEFAULT 0, ShowInInfoMenu smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCustomReportGroups (CustomReportGroupID integer PRIMARY KEY, CustomReportGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdCustomReports (ReportID integer PRIMARY KEY, ReportDesc varchar(255), CustomReportGroup integer NOT NULL DEFAULT 0,
+  CreateMenu smallint NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('EntityMethod', 'BuildMenuCombo', 2, 26, 4, 'dorrador.FrontendApp.Print', 'dorrador.FrontendApp.Print.EntityMethodEvent'),
+  ('Workplace_Permissions', 'MainTree', 2, 26, 4, 'dorrador.FrontendApp.Print', 'dorrador.FrontendApp.Print.MenuTree'),
+  ('TimerService', 'Timer', 1, 26, 4, 'dorrador.BusinessTasks.Reporting.WebPortal', 'dorrador.BusinessTasks.Reporting.WebPortal.TimerFillCountryCode')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, ReportName, ShowInMenu) VALUES (2600101, 'Auftragsliste 26', 210, 297, 'OrderList26', -1)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportAppCalls (ReportID, EntityName, ShowInContextMenu) SELECT 2600101, 'SalesOrders', -1
+  WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportAppCalls WHERE ReportID = 2600101);
+INSERT INTO tdCustomReportGroups VALUES (2601, 'Leere Gruppe 26') ON CONFLICT DO NOTHING;

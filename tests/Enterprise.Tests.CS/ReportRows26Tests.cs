@@ -136,4 +136,31 @@ public class ReportRows26Tests
         Assert.Equal(new[] { "S-26093", "S-26094" }, gasColumn(rs, "ComponentNumber"));
         Assert.Equal(new[] { "-1", "0" }, gasColumn(rs, "HIDDENIsDirectIn"));
     }
+
+    // 066's menu handlers by their system-event rows: the sales orders' context menu offers the
+    // smart report linked to them, the data menu does not; the workplace tree's report node
+    // lists the menu smart report but no empty report group.
+    [Fact]
+    public void PrintMenuHandlersOfferTheLinkedSmartReports()
+    {
+        var oClientInfo = goSession();
+        var oDyn = new dorrador.Sys.Tools.DynamicObject();
+        oDyn.set_Prop("Type", -1);
+        oDyn.set_Prop("Desc", "Neu");
+        oDyn.set_Prop("Data", "New");
+        oDyn.set_Prop("EntityName", "SalesOrders");
+        Assert.True(SysEvents.gbRaiseAfterEventObject(oClientInfo, "EntityMethod", "BuildMenuCombo", "", oDyn));
+        Assert.Equal("New;SmartReportPrint_2600101", oDyn.get_sProp("Data"));
+        Assert.Equal("Neu;Auftragsliste 26", oDyn.get_sProp("Desc"));
+        oDyn.set_Prop("Type", 0);
+        oDyn.set_Prop("Data", "New");
+        Assert.True(SysEvents.gbRaiseAfterEventObject(oClientInfo, "EntityMethod", "BuildMenuCombo", "", oDyn));
+        Assert.Equal("New", oDyn.get_sProp("Data"));
+
+        var oNodes = dorraDor.FrontendSystem.Permission.Workplace.goGetMainTreeNodes(oClientInfo, "MIS_CustomReports", "", "");
+        var asIDs = new System.Collections.Generic.List<string>();
+        foreach (dorrador.FrontendSystem.AspTools.AspTreeViewNode oNode in oNodes) asIDs.Add(oNode.sID);
+        Assert.Contains("MIS_CustomReport_SR_2600101", asIDs);
+        Assert.DoesNotContain("MIS_CustomReportGroup_2601", asIDs);
+    }
 }
