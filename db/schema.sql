@@ -158,6 +158,8 @@ CREATE TABLE tsClientSysLocks (
 );
 
 CREATE TABLE tsSysLocks (LockName varchar(100) PRIMARY KEY, LockDesc varchar(255));
+-- Dictionary.gsGetDBFieldDescription: a column's description (per table or for every table).
+CREATE TABLE tsDBFieldDescriptions (TableName varchar(100), FieldName varchar(100), FieldDesc varchar(255));
 
 CREATE TABLE tsPlaceholders (
   PlaceholderName             varchar(100) PRIMARY KEY,
@@ -526,7 +528,8 @@ CREATE TABLE tdComponentPos (
   ComponentPosTypeID integer NOT NULL DEFAULT 0,
   ReferenceKeyID     integer NOT NULL DEFAULT 0,
   ComponentPosUnit   varchar(50),
-  BaseUnit           varchar(50)
+  BaseUnit           varchar(50),
+  IsQuantityFixed    smallint NOT NULL DEFAULT 0
 );
 -- 158 Dictionary.gsTranslate looks the messages up here for a session language other than the
 -- internal one (the seeded session's "DE").
@@ -4157,3 +4160,11 @@ INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, Rep
 INSERT INTO tdSmartReportAppCalls (ReportID, EntityName, ShowInContextMenu) SELECT 2600101, 'SalesOrders', -1
   WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportAppCalls WHERE ReportID = 2600101);
 INSERT INTO tdCustomReportGroups VALUES (2601, 'Leere Gruppe 26') ON CONFLICT DO NOTHING;
+-- Issue 26's production order 2600111 of component 9381: a text position (type 4) besides its
+-- material position.
+INSERT INTO tdComponentPosTypes (ComponentPosTypeID, DescriptionText) VALUES (4, 'Text') ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (2600111, 'PA-26111', 9381, 'Stk', 'Stk')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,
+  ComponentPosUnit, ComponentBaseQuantity, DescriptionText) VALUES (2600111, 2600111, 1, 938101, 2, 9382, 6, 'Stk', 3, NULL),
+  (2600112, 2600111, 2, 0, 4, 0, 0, NULL, 0, 'Vorsichtig montieren') ON CONFLICT DO NOTHING;

@@ -46,7 +46,7 @@ Partial Public Class Functions
 														Optional ByVal cQuantity As Decimal = -1) As Recordset
 
 		' Returns the positions of one type of a production order with an added CalcQuantity
-		' column. Only the three position types handled below produce a recordset.
+		' column.
 		Dim rsPO As Recordset, rsSubPO As Recordset
 		rsSubPO = Nothing
 		rsPO = Nothing
@@ -68,6 +68,12 @@ Partial Public Class Functions
 				rsPO = grsGetDBRecordset(oClientInfo, "cpt.DescriptionText,pop.*,p.*,convert(money,0) as CalcQuantity", _
 									 	"tdProductionOrderPositions pop,tdProducts p,tdComponentPosTypes cpt", _
 									 	"cpt.ComponentPosTypeID=pop.ComponentPosTypeID AND ProductID=ReferenceKeyID AND ProductionOrderID=" & lProductionOrderID & " AND cpt.ComponentPosTypeID=" & lPosTypeID, _
+									 	"", "PosIndex")
+			Case Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosText
+				' Text positions reference nothing.
+				rsPO = grsGetDBRecordset(oClientInfo, "cpt.DescriptionText,pop.*,convert(money,0) as CalcQuantity", _
+									 	"tdProductionOrderPositions pop,tdComponentPosTypes cpt", _
+									 	"cpt.ComponentPosTypeID=pop.ComponentPosTypeID AND ProductionOrderID=" & lProductionOrderID & " AND cpt.ComponentPosTypeID=" & lPosTypeID, _
 									 	"", "PosIndex")
 		End Select
 		Do While Not rsPO.EOF

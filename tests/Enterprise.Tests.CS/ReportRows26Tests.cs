@@ -163,4 +163,15 @@ public class ReportRows26Tests
         Assert.Contains("MIS_CustomReport_SR_2600101", asIDs);
         Assert.DoesNotContain("MIS_CustomReportGroup_2601", asIDs);
     }
+
+    // 042: the text positions of a production order (038 reads them beside material, component
+    // and work-process positions); the material position is left out.
+    [Fact]
+    public void ProductionOrderTextReportListsOnlyTheTextPositions()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "ProductionOrderPosText", "<txtOrderNumber>2600111</txtOrderNumber>");
+        Assert.Equal(new[] { "2600112" }, gasColumn(rs, "ProductionOrderPosID"));
+        Assert.Equal(new[] { "4" }, gasColumn(rs, "ComponentPosTypeID"));
+    }
 }
