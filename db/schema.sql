@@ -2483,7 +2483,7 @@ INSERT INTO tdPurchaseProposalOrders (BatchID, OrderID, CreationDate, UserName, 
 -- Employees (the save keeps the employee's resource time model), 099 MailTemplates (texts per
 -- language)
 -- ---------------------------------------------------------------------------------------------
-CREATE TABLE IF NOT EXISTS tdDevices (DeviceID integer PRIMARY KEY, SupplierID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDevices (DeviceID integer PRIMARY KEY, SupplierID integer NOT NULL DEFAULT 0, DeviceNumber varchar(50));
 INSERT INTO tdDevices (DeviceID, SupplierID) VALUES (93401, 0), (93402, 9661) ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdResources (ResourceID integer PRIMARY KEY);
 ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS TimeModelID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS EntityName varchar(50),
@@ -3184,7 +3184,9 @@ INSERT INTO tdSalesContacts (ContactID, ContactDate, ContactDesc, ContactType, C
   (9791, '2026-03-03', 'Besuch Vorwoche', 9791, 9791), (9792, '2026-03-17', 'Besuch geplant', 9791, 9791),
   (9793, '2026-03-12', 'Besuch diese Woche', 9791, 9791) ON CONFLICT DO NOTHING;
 INSERT INTO tdVisits (VisitID, SalesContactID) VALUES (9791, 9791), (9792, 9792), (9793, 9793) ON CONFLICT DO NOTHING;
-CREATE TABLE IF NOT EXISTS tdSupportCases (CaseID integer PRIMARY KEY, CaseNumber varchar(50), CaseDesc varchar(255), AddressID integer, CaseState integer);
+CREATE TABLE IF NOT EXISTS tdSupportCases (CaseID integer PRIMARY KEY, CaseNumber varchar(50), CaseDesc varchar(255), AddressID integer, CaseState integer,
+  ContactID integer, ProductID integer, SupplierID integer, DeviceID integer, CasePriority integer, Category1 integer, Category2 integer, Category3 integer,
+  SupportQuestion text, SupportReply text, ExpectedCost numeric(19,4) NOT NULL DEFAULT 0, DueDate timestamp, CompletedDate timestamp, HandlingUser varchar(50), CreationDate timestamp, ChangeDate timestamp, ChangeUser varchar(50));
 CREATE TABLE IF NOT EXISTS tdHiringTimes (EntryID integer PRIMARY KEY, EntityID integer, RecordID integer, WorkingDate timestamp,
   TimeTypeID integer, ActivityID integer, StartTime timestamp, EndTime timestamp, Amount numeric(18,4), EntryDesc varchar(255),
   ResourceID integer, IsCalculated integer, Memo text);
@@ -4168,3 +4170,22 @@ INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, Com
 INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,
   ComponentPosUnit, ComponentBaseQuantity, DescriptionText) VALUES (2600111, 2600111, 1, 938101, 2, 9382, 6, 'Stk', 3, NULL),
   (2600112, 2600111, 2, 0, 4, 0, 0, NULL, 0, 'Vorsichtig montieren') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 126 BusinessTasks.Reporting.CRMSupportLists: the support cases' states, priorities, categories
+-- (three category types) and comments
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdSupportCaseStates (CaseStateID integer PRIMARY KEY, CaseStateDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdSupportCasePriorities (PriorityID integer PRIMARY KEY, PriorityDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdSupportCategories (CategoryID integer, CategoryType integer NOT NULL DEFAULT 1, CategoryDesc varchar(100));
+-- The users a support case can be handled by: the database's users.
+CREATE OR REPLACE VIEW vwSupportDatabaseUsers AS SELECT UserInitials, UserName AS UserDesc FROM tsDatabaseUsers;
+CREATE TABLE IF NOT EXISTS tdSupportCaseComments (CommentID integer PRIMARY KEY, CaseID integer, AddressID integer, ContactID integer, CommentText text,
+  CreationDate timestamp, ChangeDate timestamp);
+-- Issue 26's support cases: two of address 2600031 about cable 2600011 from supplier 2600001, the
+-- first open and urgent, the second closed.
+INSERT INTO tdSupportCaseStates VALUES (2601, 'Offen 26'), (2602, 'Erledigt 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdSupportCasePriorities VALUES (2601, 'Dringend 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdSupportCases (CaseID, CaseNumber, CaseDesc, AddressID, CaseState, ProductID, SupplierID, CasePriority, HandlingUser, CreationDate) VALUES
+  (2600121, 'SC-26121', 'Kabel defekt', 2600031, 2601, 2600011, 2600001, 2601, 'ADM', '2019-03-01'),
+  (2600122, 'SC-26122', 'Kabel zu kurz', 2600031, 2602, 2600011, 2600001, 0, NULL, '2019-03-02') ON CONFLICT DO NOTHING;

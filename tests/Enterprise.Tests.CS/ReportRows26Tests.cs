@@ -174,4 +174,21 @@ public class ReportRows26Tests
         Assert.Equal(new[] { "2600112" }, gasColumn(rs, "ProductionOrderPosID"));
         Assert.Equal(new[] { "4" }, gasColumn(rs, "ComponentPosTypeID"));
     }
+
+    // 126 support lists: the cases of an address handled by a user, with state, priority and the
+    // handler's name; the cases per supplier.
+    [Fact]
+    public void SupportListsShowCasesWithStatePriorityAndSupplier()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "SupportCases", "<cboOrder>CaseNumber</cboOrder><txtAddressFromExt>A-26031</txtAddressFromExt>" +
+            "<txtAddressToExt>A-26031</txtAddressToExt><txtHandlingUser>ADM</txtHandlingUser>");
+        Assert.Equal(new[] { "SC-26121" }, gasColumn(rs, "CaseNumber"));
+        Assert.Equal(new[] { "Offen 26" }, gasColumn(rs, "CaseStateDesc"));
+        Assert.Equal(new[] { "Dringend 26" }, gasColumn(rs, "Priority"));
+        Assert.Equal(new[] { "Administrator" }, gasColumn(rs, "UserDesc"));
+        rs = mrsRun(oClientInfo, "SupplierCases", "<cboOrder>CaseNumber</cboOrder>");
+        Assert.Equal(new[] { "SC-26121", "SC-26122" }, gasColumn(rs, "CaseNumber"));
+        Assert.Equal(new[] { "2600001", "2600001" }, gasColumn(rs, "rptGroupValue"));
+    }
 }
