@@ -635,7 +635,8 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
 CREATE TABLE tdDimensionTypes (DimensionTypeID integer PRIMARY KEY, DimensionTypeDesc varchar(100), IsCharge smallint NOT NULL DEFAULT 0, IsSerialNumber smallint NOT NULL DEFAULT 0);
 CREATE TABLE tdDimensions (DimensionID integer PRIMARY KEY, DimensionName varchar(100), DimensionType integer NOT NULL DEFAULT 0, Mandetory smallint NOT NULL DEFAULT -1, OrderIndex integer NOT NULL DEFAULT 0);
 CREATE TABLE tdDimensionValues (ValueID integer PRIMARY KEY, DimensionID integer, ValueDesc varchar(255), OrderIndex integer NOT NULL DEFAULT 0);
-CREATE TABLE tdCharges (ChargeID integer PRIMARY KEY, ChargeNumber varchar(100), ProductID integer);
+CREATE TABLE tdCharges (ChargeID integer PRIMARY KEY, ChargeNumber varchar(100), ProductID integer, DimensionID integer NOT NULL DEFAULT 0,
+  IdentGroup integer NOT NULL DEFAULT 0, ExpirationDate timestamp);
 CREATE TABLE tdProductDimensions (
   ProductID   integer,
   DimensionID integer,
@@ -1873,7 +1874,10 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
 ALTER TABLE tdWPPages ADD COLUMN IF NOT EXISTS ShowInMenu smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsIntranetPage smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CheckRights smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ShowCondition integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS MenuAction varchar(100);
-CREATE TABLE IF NOT EXISTS tdSalesOrderPos (OrderPosID integer PRIMARY KEY, NoTurnover smallint NOT NULL DEFAULT 0, PriceDecimals integer NOT NULL DEFAULT 2);
+CREATE TABLE IF NOT EXISTS tdSalesOrderPos (OrderPosID integer PRIMARY KEY, NoTurnover smallint NOT NULL DEFAULT 0, PriceDecimals integer NOT NULL DEFAULT 2,
+  StockPosID integer NOT NULL DEFAULT 0, Weights numeric(19,4) NOT NULL DEFAULT 0, WeightUnit varchar(20), CostCenter integer NOT NULL DEFAULT 0,
+  CostObjective integer NOT NULL DEFAULT 0, ManufacturerNumber varchar(100), PosText text, PriceUnit numeric(19,4) NOT NULL DEFAULT 1,
+  RepresentativeID integer NOT NULL DEFAULT 0);
 ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS OrderID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosVariants (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0);
@@ -2074,7 +2078,7 @@ ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COL
   ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MinOrderValue numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderTypes (OrderType integer PRIMARY KEY, TypeDesc varchar(100), MenuPosition integer NOT NULL DEFAULT 0, StateOutput integer NOT NULL DEFAULT 0,
   Edition integer NOT NULL DEFAULT 0, WarehouseStock integer NOT NULL DEFAULT 0, IsBlanketOrder smallint NOT NULL DEFAULT 0, IsOffer smallint NOT NULL DEFAULT 0,
-  NumberRange varchar(50));
+  NumberRange varchar(50), TypeInitials varchar(10), RevenueStat integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrders (OrderID integer PRIMARY KEY, OrderNumber varchar(50), OrderType integer NOT NULL DEFAULT 0, OrderTypeDesc varchar(100),
   SupplierID integer NOT NULL DEFAULT 0, SupplierNumber varchar(50), Matchcode varchar(100), Taxation integer NOT NULL DEFAULT 0, CurrUnit varchar(10),
   CurrRate numeric(19,8) NOT NULL DEFAULT 1, OrderDate timestamp, BookingDate timestamp, DeliveryDate timestamp, DivisionNr integer NOT NULL DEFAULT 0,
@@ -2085,7 +2089,8 @@ CREATE TABLE IF NOT EXISTS tdPurchaseOrders (OrderID integer PRIMARY KEY, OrderN
   BookingPeriod integer, Completed smallint NOT NULL DEFAULT 0, OrderCompleted1 smallint NOT NULL DEFAULT 0, ManualOrderState integer NOT NULL DEFAULT 0,
   CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0, Country varchar(10), DeliveryDateConfirmation timestamp,
   MainReferenceNumber varchar(50), OrderTypeInitials varchar(10), PriceType integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0,
-  SupplierGroup varchar(50), InvoiceJournal integer, TransferAccounting smallint NOT NULL DEFAULT 0);
+  SupplierGroup varchar(50), InvoiceJournal integer, TransferAccounting smallint NOT NULL DEFAULT 0, DeliveryCondition integer NOT NULL DEFAULT 0,
+  PostalCode varchar(20), City varchar(100));
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPos (OrderPosID integer PRIMARY KEY, OrderID integer NOT NULL DEFAULT 0, PosIndex integer NOT NULL DEFAULT 0,
   PosNumber varchar(20), PosType integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0, ProductNumber varchar(100), Name1 varchar(255), Name2 varchar(255),
   PurchaseNumber varchar(100), PosText text, Quantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50),
@@ -2095,7 +2100,8 @@ CREATE TABLE IF NOT EXISTS tdPurchaseOrderPos (OrderPosID integer PRIMARY KEY, O
   PPSOrderPosID integer NOT NULL DEFAULT 0, ProductionOrderPosStateID integer NOT NULL DEFAULT 0, CostCenter integer NOT NULL DEFAULT 0,
   CostObjective integer NOT NULL DEFAULT 0, CountDeliveryDateChange integer NOT NULL DEFAULT 0, DeliveryDateConfirmationText varchar(255),
   DeliveryRequestDate timestamp, PriceS numeric(19,4) NOT NULL DEFAULT 0, DiscountS numeric(19,4) NOT NULL DEFAULT 0,
-  InternalTurnover numeric(19,4) NOT NULL DEFAULT 0, ProductGroup varchar(100), PurchaseAccountID integer NOT NULL DEFAULT 0, WarehouseID integer NOT NULL DEFAULT 0);
+  InternalTurnover numeric(19,4) NOT NULL DEFAULT 0, ProductGroup varchar(100), PurchaseAccountID integer NOT NULL DEFAULT 0, WarehouseID integer NOT NULL DEFAULT 0,
+  StockPosID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVar (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   BaseQuantity numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosRef (OrderPosID integer, ReferenceID integer NOT NULL DEFAULT 0, ReferenceType integer NOT NULL DEFAULT 0);
@@ -2269,7 +2275,8 @@ $$;
 INSERT INTO tdOrderNumberRanges (NumberRange, NumberInitials, DelimiterChar) VALUES ('SalesOffer', 'AN', '-'), ('SalesOrder', 'AB', '-'),
   ('SalesDelivery', 'LS', '-'), ('SalesInvoice', 'RE', '-') ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdSalesOrders (OrderID integer PRIMARY KEY, TourID integer, SalesDistrictID integer, OrderTypeInitials varchar(10),
-  CustomerGroup varchar(50));
+  CustomerGroup varchar(50), ProspectID integer NOT NULL DEFAULT 0, CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0,
+  Country varchar(10), OrderSource integer NOT NULL DEFAULT 0, ValidTo timestamp);
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS OrderNumber varchar(50), ADD COLUMN IF NOT EXISTS OrderType integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CustomerNumber varchar(50), ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS Name1 varchar(255),
@@ -2332,6 +2339,7 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderPosCommissions (CommissionID integer PRIM
   CommissionPercent numeric(19,4) NOT NULL DEFAULT 0, CommissionAmount numeric(19,4) NOT NULL DEFAULT 0, PaymentSum numeric(19,4) NOT NULL DEFAULT 0,
   CustomerPaymentRate numeric(19,4) NOT NULL DEFAULT 0, PaymentBatchID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosCombinations (OrderPosCombID integer PRIMARY KEY, OrderID integer, OrderPosID integer, ProductID integer,
+  StockPosID integer NOT NULL DEFAULT 0, ValuationPrice numeric(19,4) NOT NULL DEFAULT 0,
   BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantityS numeric(19,4) NOT NULL DEFAULT 0, CombinationsMark smallint NOT NULL DEFAULT 0,
   ConsumptionConversion numeric(19,6) NOT NULL DEFAULT 0, ConsumptionDecimals integer NOT NULL DEFAULT 0, ConsumptionUnit varchar(50),
   HasMainVariants smallint NOT NULL DEFAULT 0, PPSCreated smallint NOT NULL DEFAULT 0, ReservationPosID integer NOT NULL DEFAULT 0);
@@ -2358,9 +2366,10 @@ ALTER TABLE tdStatSalesDetail ADD COLUMN IF NOT EXISTS OrderID integer, ADD COLU
   ADD COLUMN IF NOT EXISTS Revenue numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdStatSalesOrderHistory (OrderID integer, OrderNumber varchar(50), OrderType integer, CustomerID integer, ProjectID integer,
   SalesDate timestamp, SalesPeriod integer, DivisionNr integer, OrderSum numeric(19,4) NOT NULL DEFAULT 0, TaxSum numeric(19,4) NOT NULL DEFAULT 0,
-  CurrencyUnit varchar(10));
+  CurrencyUnit varchar(10), InternalSum numeric(19,4) NOT NULL DEFAULT 0, ProjectNumber varchar(50));
 CREATE TABLE IF NOT EXISTS tdStatSalesOrderPosHistory (OrderID integer, OrderPosID integer, ProductID integer, PosDesc varchar(255),
-  Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), Price numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0);
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), Price numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0,
+  OrderPosCombID integer NOT NULL DEFAULT 0, InternalPrice numeric(19,4) NOT NULL DEFAULT 0, PriceUnit numeric(19,4) NOT NULL DEFAULT 1);
 CREATE TABLE IF NOT EXISTS tdOrderHistory (HistoryID integer PRIMARY KEY, OrderID integer, HistoryType integer NOT NULL DEFAULT 0,
   UserName varchar(50), HistoryDate timestamp);
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CreditLimit numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS GetsCommission smallint NOT NULL DEFAULT 0,
@@ -4189,3 +4198,23 @@ INSERT INTO tdSupportCasePriorities VALUES (2601, 'Dringend 26') ON CONFLICT DO 
 INSERT INTO tdSupportCases (CaseID, CaseNumber, CaseDesc, AddressID, CaseState, ProductID, SupplierID, CasePriority, HandlingUser, CreationDate) VALUES
   (2600121, 'SC-26121', 'Kabel defekt', 2600031, 2601, 2600011, 2600001, 2601, 'ADM', '2019-03-01'),
   (2600122, 'SC-26122', 'Kabel zu kurz', 2600031, 2602, 2600011, 2600001, 0, NULL, '2019-03-02') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 128 BusinessTasks.Reporting.PurchaseHistory: the purchase order history (one row an order, one
+-- a position), as 135 reads the sales history
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdStatPurchaseOrderHistory (OrderID integer, OrderNumber varchar(50), OrderType integer, SupplierID integer, ProjectID integer,
+  ProjectNumber varchar(50), PurchaseDate timestamp, PurchasePeriod integer, DivisionNr integer, PriceType integer NOT NULL DEFAULT 0,
+  OrderSum numeric(19,4) NOT NULL DEFAULT 0, TaxSum numeric(19,4) NOT NULL DEFAULT 0, InternalSum numeric(19,4) NOT NULL DEFAULT 0, CurrencyUnit varchar(10));
+CREATE TABLE IF NOT EXISTS tdStatPurchaseOrderPosHistory (OrderID integer, OrderPosID integer, ProductID integer, PosDesc varchar(255),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), Price numeric(19,4) NOT NULL DEFAULT 0, PriceUnit numeric(19,4) NOT NULL DEFAULT 1,
+  Discount numeric(19,4) NOT NULL DEFAULT 0, InternalPrice numeric(19,4) NOT NULL DEFAULT 0);
+-- A purchase order's delivery address (SA...: shipping address).
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderAddresses (OrderID integer PRIMARY KEY, SAPostalCode varchar(20), SACity varchar(100), SACountry varchar(10));
+-- Issue 26's purchase history: supplier 2600001's order 2600051 with its two positions.
+INSERT INTO tdStatPurchaseOrderHistory (OrderID, OrderNumber, OrderType, SupplierID, PurchaseDate, PurchasePeriod, DivisionNr, OrderSum, TaxSum,
+  InternalSum, CurrencyUnit) SELECT 2600051, 'B-26051', 2601, 2600001, '2019-01-10', 2019001, 1, 70, 13.3, 70, 'EUR'
+  WHERE NOT EXISTS (SELECT 1 FROM tdStatPurchaseOrderHistory WHERE OrderID = 2600051);
+INSERT INTO tdStatPurchaseOrderPosHistory (OrderID, OrderPosID, ProductID, PosDesc, Quantity, Unit, Price, InternalPrice) SELECT 2600051, p, pr, d, q, 'Stk', pp, pp
+  FROM (VALUES (2600201, 2600011, 'Kabel', 2, 10), (2600203, 2600012, 'Stecker', 1, 50)) x(p, pr, d, q, pp)
+  WHERE NOT EXISTS (SELECT 1 FROM tdStatPurchaseOrderPosHistory WHERE OrderID = 2600051);

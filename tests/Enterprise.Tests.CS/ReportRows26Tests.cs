@@ -191,4 +191,20 @@ public class ReportRows26Tests
         Assert.Equal(new[] { "SC-26121", "SC-26122" }, gasColumn(rs, "CaseNumber"));
         Assert.Equal(new[] { "2600001", "2600001" }, gasColumn(rs, "rptGroupValue"));
     }
+
+    // 128 purchase history of a supplier: its orders (gross sum, internal value) and the products
+    // bought in them.
+    [Fact]
+    public void PurchaseHistoryListsASuppliersOrdersAndProducts()
+    {
+        var oClientInfo = goSession();
+        const string sDialog = "<txtSupplier>2600001</txtSupplier><cboOrderType>2</cboOrderType>";
+        var rs = mrsRun(oClientInfo, "SupplierOrders", sDialog + "<cboOrder>h.OrderNumber</cboOrder>");
+        Assert.Equal(new[] { "B-26051" }, gasColumn(rs, "OrderNumber"));
+        Assert.Equal(new[] { "83.3" }, gasColumn(rs, "OrderSum"));
+        Assert.Equal(new[] { "70" }, gasColumn(rs, "InternalSum"));
+        rs = mrsRun(oClientInfo, "SupplierProducts", sDialog + "<cboOrder>h.OrderNumber,hp.OrderPosID</cboOrder>");
+        Assert.Equal(new[] { "P-26011", "P-26012" }, gasColumn(rs, "ProductNumber"));
+        Assert.Equal(new[] { "2", "1" }, gasColumn(rs, "Quantity"));
+    }
 }
