@@ -589,7 +589,8 @@ CREATE TABLE tsChangeLog (
 );
 CREATE TABLE tsChangeLogValues (LogID integer, FieldName varchar(100), ValueOld varchar(4000), ValueNew varchar(4000));
 CREATE TABLE tsAddressEntities (EntityName varchar(100) PRIMARY KEY, AddressIDField varchar(100));
-CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY, VisitGroupID integer);
+CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY, VisitGroupID integer, Communication1 varchar(100), Communication2 varchar(100),
+  Communication3 varchar(100), Communication4 varchar(100));
 CREATE TABLE IF NOT EXISTS tdCustomers (CustomerID integer PRIMARY KEY, OrderCycle integer, OrderCycleDelayDate timestamp, SalesDistrictID integer,
   TourID integer, OrderCycleDelayDateText varchar(255), LastActivity timestamp, PrintVariants integer NOT NULL DEFAULT 0);
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0;
@@ -2165,7 +2166,10 @@ ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS FromImport integer NOT NULL DEFA
 CREATE TABLE IF NOT EXISTS tdSalesOrderContractCancel (CancelID integer PRIMARY KEY, CancelDesc varchar(100), CancelType integer NOT NULL DEFAULT 0,
   CancelIntervalls integer NOT NULL DEFAULT 0, CancelRangeTyp integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSalesOrderContracts (ContractID integer PRIMARY KEY, Active smallint NOT NULL DEFAULT -1, IsCanceled smallint NOT NULL DEFAULT 0,
-  CancelID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, NextCancelDate timestamp);
+  CancelID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, NextCancelDate timestamp,
+  ContractNumber varchar(50), ContractDesc varchar(255), ContractTypeName varchar(50), CustomerID integer, OrderID integer, Representative integer,
+  CancelDate timestamp, DocumentsReceived smallint NOT NULL DEFAULT 0, DocumentsSent smallint NOT NULL DEFAULT 0, MemoText text, ChangeDate timestamp,
+  ChangeUser varchar(50), PositionType integer NOT NULL DEFAULT 0, OrderDate timestamp);
 
 -- ---------------------------------------------------------------------------------------------
 -- 144 BusinessTasks.Sales.Orders (with 151 stock sessions, 153 reservations, 104 CRM marketing,
@@ -4218,3 +4222,23 @@ INSERT INTO tdStatPurchaseOrderHistory (OrderID, OrderNumber, OrderType, Supplie
 INSERT INTO tdStatPurchaseOrderPosHistory (OrderID, OrderPosID, ProductID, PosDesc, Quantity, Unit, Price, InternalPrice) SELECT 2600051, p, pr, d, q, 'Stk', pp, pp
   FROM (VALUES (2600201, 2600011, 'Kabel', 2, 10), (2600203, 2600012, 'Stecker', 1, 50)) x(p, pr, d, q, pp)
   WHERE NOT EXISTS (SELECT 1 FROM tdStatPurchaseOrderPosHistory WHERE OrderID = 2600051);
+
+-- ---------------------------------------------------------------------------------------------
+-- 134 BusinessTasks.Reporting.SalesContracts: contract types, terms, the orders a contract makes
+-- per term, the batches that create them with their results, the reorganisation runs' reports
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractTypes (ContractTypeName varchar(50) PRIMARY KEY, ContractTypeDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractTerms (TermID integer PRIMARY KEY, TermDesc varchar(100), IntervallType integer NOT NULL DEFAULT 0,
+  IntervallValue integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractOrders (ContractID integer, ContractTermID integer, OrderType integer, OrderID integer);
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractBatches (ContractBatchID integer PRIMARY KEY, BatchDesc varchar(255), DueDate timestamp,
+  CreationDate timestamp, UserName varchar(50));
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractResults (ContractBatchID integer, ContractID integer, OrderID integer, StartDate timestamp,
+  EndDate timestamp, ErrorText text);
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractAdminReport (ReportID integer PRIMARY KEY, ReportDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractsAdminReportPos (ReportPosID integer PRIMARY KEY, ReportID integer, OrderID integer, OrderPosID integer);
+-- Issue 26's contracts of customer 2600031 (type WART26): a maintenance contract and a rental.
+INSERT INTO tdSalesOrderContractTypes VALUES ('WART26', 'Wartung 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderContracts (ContractID, ContractNumber, ContractDesc, ContractTypeName, CustomerID, StartDate, EndDate) VALUES
+  (2600131, 'V-26131', 'Wartung Kabelanlage', 'WART26', 2600031, '2019-01-01', '2019-12-31'),
+  (2600132, 'V-26132', 'Miete Messgerät', 'WART26', 2600031, '2019-02-01', NULL) ON CONFLICT DO NOTHING;

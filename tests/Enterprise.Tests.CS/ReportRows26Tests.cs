@@ -207,4 +207,16 @@ public class ReportRows26Tests
         Assert.Equal(new[] { "P-26011", "P-26012" }, gasColumn(rs, "ProductNumber"));
         Assert.Equal(new[] { "2", "1" }, gasColumn(rs, "Quantity"));
     }
+
+    // 134 contract list: a customer's contracts sorted by number, with type and period.
+    [Fact]
+    public void ContractListShowsACustomersContracts()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "Lists", "<cboSort>0</cboSort><chkShowActive>1</chkShowActive>" +
+            "<txtCustomerFromExt>K-26031</txtCustomerFromExt><txtCustomerToExt>K-26031</txtCustomerToExt>");
+        Assert.Equal(new[] { "V-26131", "V-26132" }, gasColumn(rs, "ContractNumber"));
+        Assert.Equal(new[] { "WART26", "WART26" }, gasColumn(rs, "ContractTypeName"));
+        Assert.Equal(new[] { "Nordkunde", "Nordkunde" }, gasColumn(rs, "Matchcode"));
+    }
 }
