@@ -997,7 +997,19 @@ INSERT INTO tsUserCombo (UserComboName, BusinessComponent, BusinessTaskFullName)
 ALTER TABLE tsUsers ADD COLUMN IF NOT EXISTS UserEMail varchar(255);
 UPDATE tsUsers SET UserEMail = 'employee@example.org' WHERE UserInitials = 'EMP';
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS EMail varchar(255), ADD COLUMN IF NOT EXISTS Matchcode varchar(100);
-CREATE TABLE IF NOT EXISTS tdEmployees (EmployeeID integer PRIMARY KEY, AddressID integer, UserAccount varchar(50));
+CREATE TABLE IF NOT EXISTS tdEmployees (EmployeeID integer PRIMARY KEY, AddressID integer, UserAccount varchar(50),
+  -- the HRM master data that 041's employee lists read
+  EmployeeGroup varchar(50), EmployeeState integer NOT NULL DEFAULT 0, Division integer NOT NULL DEFAULT 0, Birthdate timestamp, Sex integer NOT NULL DEFAULT 0,
+  BirthLocation varchar(100), BirthLand varchar(50), BfaNumber varchar(50), FamilyStatus integer NOT NULL DEFAULT 0, Nationality varchar(50),
+  EmploymentPermit varchar(100), IsDisabled smallint NOT NULL DEFAULT 0, IsDisabledPercent numeric(19,4) NOT NULL DEFAULT 0, EntryDate timestamp, ExitDate timestamp,
+  Calc1 numeric(19,4) NOT NULL DEFAULT 0, Calc2 numeric(19,4) NOT NULL DEFAULT 0, Calc3 numeric(19,4) NOT NULL DEFAULT 0, Confession varchar(50),
+  ConfessionPartner varchar(50), Education integer NOT NULL DEFAULT 0, ProfessionID integer NOT NULL DEFAULT 0, EmploymentFunctionID integer NOT NULL DEFAULT 0,
+  EmploymentSubOfficeID integer NOT NULL DEFAULT 0, PSAID integer NOT NULL DEFAULT 0, BatchNumberID integer NOT NULL DEFAULT 0, FederalStateID integer NOT NULL DEFAULT 0,
+  FinancialOfficeID integer NOT NULL DEFAULT 0, HealthInsuranceCompanyID integer NOT NULL DEFAULT 0, IsFreeHealthInsuranceMember smallint NOT NULL DEFAULT 0,
+  HolidayEntitlement numeric(19,4) NOT NULL DEFAULT 0, HourIncomingGross numeric(19,4) NOT NULL DEFAULT 0, MonthlyIncomingGross numeric(19,4) NOT NULL DEFAULT 0,
+  TaxationClass integer NOT NULL DEFAULT 0, TaxationChildFree numeric(19,4) NOT NULL DEFAULT 0, TaxationFreeAmountMonth numeric(19,4) NOT NULL DEFAULT 0,
+  TaxationFreeAmountYear numeric(19,4) NOT NULL DEFAULT 0, BankIdentifierID integer NOT NULL DEFAULT 0, BankInstitutAccountNumber varchar(50),
+  BankInstitutAccountOwnerName varchar(100), BankInstitutAccountOwnerPostalCode varchar(20), BankInstitutAccountOwnerCity varchar(100));
 CREATE TABLE IF NOT EXISTS tdContacts (ContactID integer PRIMARY KEY, AddressID integer, EMail varchar(255), Matchcode varchar(100));
 CREATE TABLE IF NOT EXISTS tdMailingLists (MailingListID integer PRIMARY KEY, MailingListDesc varchar(255), EMail varchar(255));
 INSERT INTO tdAddresses (AddressID, EMail, Matchcode) VALUES (9770, 'sales@example.org', 'Sales') ON CONFLICT DO NOTHING;
@@ -3202,7 +3214,7 @@ CREATE TABLE IF NOT EXISTS tdSupportCases (CaseID integer PRIMARY KEY, CaseNumbe
   SupportQuestion text, SupportReply text, ExpectedCost numeric(19,4) NOT NULL DEFAULT 0, DueDate timestamp, CompletedDate timestamp, HandlingUser varchar(50), CreationDate timestamp, ChangeDate timestamp, ChangeUser varchar(50));
 CREATE TABLE IF NOT EXISTS tdHiringTimes (EntryID integer PRIMARY KEY, EntityID integer, RecordID integer, WorkingDate timestamp,
   TimeTypeID integer, ActivityID integer, StartTime timestamp, EndTime timestamp, Amount numeric(18,4), EntryDesc varchar(255),
-  ResourceID integer, IsCalculated integer, Memo text);
+  ResourceID integer, IsCalculated integer, Memo text, IsDayToday smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdHiringTimeTypes (TimeTypeID integer PRIMARY KEY, TimeTypeDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdProjectActivities (ProjectActivityID integer PRIMARY KEY, ProjectActivityDesc varchar(255));
 ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS ResourceDesc varchar(255);
@@ -4242,3 +4254,26 @@ INSERT INTO tdSalesOrderContractTypes VALUES ('WART26', 'Wartung 26') ON CONFLIC
 INSERT INTO tdSalesOrderContracts (ContractID, ContractNumber, ContractDesc, ContractTypeName, CustomerID, StartDate, EndDate) VALUES
   (2600131, 'V-26131', 'Wartung Kabelanlage', 'WART26', 2600031, '2019-01-01', '2019-12-31'),
   (2600132, 'V-26132', 'Miete Messgerät', 'WART26', 2600031, '2019-02-01', NULL) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 041 BusinessTasks.Reporting.HRM: employee groups, time models, employment sub-offices,
+-- personnel service agencies with their batch numbers, bank identifiers, payroll calculation
+-- batches and results
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdEmployeeGroups (EmployeeGroupName varchar(50) PRIMARY KEY, EmployeeGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdTimeModels (TimeModelID integer PRIMARY KEY, TimeModelDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdEmploymentSubOffices (EmploymentSubOfficeID integer PRIMARY KEY, EmploymentSubOfficeNumber varchar(50),
+  EmploymentSubOfficeDesc varchar(100), AddressID integer);
+CREATE TABLE IF NOT EXISTS tdHRMPersonalServiceAgencies (PSAID integer PRIMARY KEY, PSANumber varchar(50), PSAName varchar(100), Competence varchar(100));
+CREATE TABLE IF NOT EXISTS tdHRMBatchNumbers (BatchNumberID integer PRIMARY KEY, BatchNumber varchar(50), PSAID integer, EmploymentSubOfficeID integer,
+  StartDate timestamp, EndDate timestamp);
+CREATE TABLE IF NOT EXISTS tdBankIdentifiers (BankID integer PRIMARY KEY, GuideNumber varchar(20));
+CREATE TABLE IF NOT EXISTS tdHRMCalculationBatches (BatchID integer PRIMARY KEY, BatchPeriod integer, BatchDate timestamp);
+CREATE TABLE IF NOT EXISTS tdHRMCalculationResults (BatchID integer, EntityID integer, RecordID integer, TimeTypeID integer, Amount numeric(19,4) NOT NULL DEFAULT 0);
+-- Issue 26's employees 2600141/2600142 of group MONT26 (agency 2601), the second one left.
+INSERT INTO tdEmployeeGroups VALUES ('MONT26', 'Montage 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdHRMPersonalServiceAgencies (PSAID, PSANumber, PSAName) VALUES (2601, 'PSA-26', 'Agentur 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, Matchcode, Name1, Name2, City) VALUES (2600141, 'Berg', 'Anna', 'Berg', 'Kiel'), (2600142, 'Tal', 'Ben', 'Tal', 'Husum')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdEmployees (EmployeeID, AddressID, EmployeeNumber, EmployeeGroup, PSAID, EntryDate, ExitDate) VALUES
+  (2600141, 2600141, 'M-26141', 'MONT26', 2601, '2019-01-01', NULL), (2600142, 2600142, 'M-26142', 'MONT26', 2601, '2018-01-01', '2019-06-30') ON CONFLICT DO NOTHING;

@@ -219,4 +219,17 @@ public class ReportRows26Tests
         Assert.Equal(new[] { "WART26", "WART26" }, gasColumn(rs, "ContractTypeName"));
         Assert.Equal(new[] { "Nordkunde", "Nordkunde" }, gasColumn(rs, "Matchcode"));
     }
+
+    // 041 employee list (by its new row): the employees of a group with their agency; the exit
+    // option keeps only those still employed.
+    [Fact]
+    public void EmployeeListShowsAGroupsEmployeesAndLeavesOutThoseWhoLeft()
+    {
+        var oClientInfo = goSession();
+        const string sDialog = "<cboGroup>0</cboGroup><cboOrder>1</cboOrder><txtEmployeeGroup>MONT26</txtEmployeeGroup>";
+        var rs = mrsRun(oClientInfo, "Employees", sDialog);
+        Assert.Equal(new[] { "M-26141", "M-26142" }, gasColumn(rs, "EmployeeNumber"));
+        Assert.Equal(new[] { "Agentur 26", "Agentur 26" }, gasColumn(rs, "HiddenPSAName"));
+        Assert.Equal(new[] { "M-26141" }, gasColumn(mrsRun(oClientInfo, "Employees", sDialog + "<cboExitDate>2</cboExitDate>"), "EmployeeNumber"));
+    }
 }
