@@ -59,6 +59,7 @@ CREATE TABLE tsInstanceParams (ParamName varchar(100) PRIMARY KEY, DateValue tim
 
 CREATE TABLE tsUsers (
   UserInitials      varchar(50) PRIMARY KEY,
+  UserLanguage      varchar(10),
   UserName          varchar(100),
   UserDesc          varchar(255),
   UserPwd           varchar(255),
@@ -356,7 +357,8 @@ CREATE TABLE tdProducts (
   ProductGroup   varchar(100),
   MainSupplier   integer NOT NULL DEFAULT 0,
   ManufacturerID integer NOT NULL DEFAULT 0,
-  OriginCountry  varchar(10)
+  OriginCountry  varchar(10),
+  ABCCategory    varchar(10)
 );
 CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255), ProductGroupDesc varchar(100),
   InActive smallint NOT NULL DEFAULT 0);
@@ -696,7 +698,7 @@ CREATE TABLE IF NOT EXISTS tdPeriods (Period integer PRIMARY KEY, PeriodDesc var
 CREATE TABLE IF NOT EXISTS tsUserPreferences (Preference varchar(255), UserName varchar(50), PrefValue text, PRIMARY KEY (Preference, UserName));
 CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY);
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Name1 varchar(100);
-CREATE TABLE IF NOT EXISTS tdSuppliers (SupplierID integer PRIMARY KEY, MatchcodeAdd varchar(100));
+CREATE TABLE IF NOT EXISTS tdSuppliers (SupplierID integer PRIMARY KEY, MatchcodeAdd varchar(100), ABCCategory varchar(10));
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierNumber varchar(50);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0;
 -- 053: cost centres and objectives, cost booking sessions and positions, their cost postings
@@ -1383,7 +1385,7 @@ ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CustomerNumber varchar(50), ADD
   ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS RepresentativeNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdCustomerGroups (CustomerGroupName varchar(50) PRIMARY KEY, CustomerGroupTree varchar(255), CustomerGroupDesc varchar(100));
-CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceListDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceListDesc varchar(100), PriceListType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdDiscountLists (DiscountListID integer PRIMARY KEY, DiscountListDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY, ConditionDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
@@ -2353,7 +2355,12 @@ CREATE TABLE IF NOT EXISTS tdAttributesAssignment (EntityID integer, RecordID in
 ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PosNumber varchar(20);
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosCommissions (CommissionID integer PRIMARY KEY, OrderID integer, OrderPosID integer, RepresentativeID integer NOT NULL DEFAULT 0,
   CommissionPercent numeric(19,4) NOT NULL DEFAULT 0, CommissionAmount numeric(19,4) NOT NULL DEFAULT 0, PaymentSum numeric(19,4) NOT NULL DEFAULT 0,
-  CustomerPaymentRate numeric(19,4) NOT NULL DEFAULT 0, PaymentBatchID integer NOT NULL DEFAULT 0);
+  CustomerPaymentRate numeric(19,4) NOT NULL DEFAULT 0, PaymentBatchID integer NOT NULL DEFAULT 0,
+  Representative integer NOT NULL DEFAULT 0, Commission numeric(19,4) NOT NULL DEFAULT 0, CommissionBase integer NOT NULL DEFAULT 0,
+  CommissionGroup varchar(50), CommissionRate numeric(19,4) NOT NULL DEFAULT 0, GroupScale numeric(19,4) NOT NULL DEFAULT 0,
+  IndividualValue numeric(19,4) NOT NULL DEFAULT 0,
+  GroupRate numeric(19,4) NOT NULL DEFAULT 0, IndividualRate numeric(19,4) NOT NULL DEFAULT 0, CommissionDueType integer NOT NULL DEFAULT 0,
+  PaymentCompleted smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosCombinations (OrderPosCombID integer PRIMARY KEY, OrderID integer, OrderPosID integer, ProductID integer,
   StockPosID integer NOT NULL DEFAULT 0, ValuationPrice numeric(19,4) NOT NULL DEFAULT 0,
   BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantityS numeric(19,4) NOT NULL DEFAULT 0, CombinationsMark smallint NOT NULL DEFAULT 0,
@@ -4277,3 +4284,17 @@ INSERT INTO tdAddresses (AddressID, Matchcode, Name1, Name2, City) VALUES (26001
   ON CONFLICT DO NOTHING;
 INSERT INTO tdEmployees (EmployeeID, AddressID, EmployeeNumber, EmployeeGroup, PSAID, EntryDate, ExitDate) VALUES
   (2600141, 2600141, 'M-26141', 'MONT26', 2601, '2019-01-01', NULL), (2600142, 2600142, 'M-26142', 'MONT26', 2601, '2018-01-01', '2019-06-30') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 132 BusinessTasks.Reporting.SalesBasics, 133 SalesCommissions: discount matrices, the price
+-- matrix of customer and product price groups, commission rates per group, commission payment
+-- batches and payments
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdDiscountMatrixMain (MainMatrixID integer PRIMARY KEY, MainMatrixDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdPriceMatrix (PriceGroupCustomer varchar(50), PriceGroupProduct varchar(50), Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCommissions (CommissionGroup varchar(50), CustomerGroup varchar(50), ProductGroup varchar(100),
+  CommissionRate numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCommissionPaymentBatches (BatchID integer PRIMARY KEY, BatchDesc varchar(255), BatchDate timestamp);
+CREATE TABLE IF NOT EXISTS tdCommissionPayments (BatchID integer, CommissionID integer, CommissionFactor numeric(19,4) NOT NULL DEFAULT 0,
+  CommissionValue numeric(19,4) NOT NULL DEFAULT 0, PaymentDate timestamp, PaymentValue numeric(19,4) NOT NULL DEFAULT 0);
