@@ -4115,8 +4115,8 @@ CREATE TABLE IF NOT EXISTS tdProductUsages (ProductUsageID integer PRIMARY KEY, 
 -- ---------------------------------------------------------------------------------------------
 -- 118 BusinessTasks.PrintServices: which forms print for a document (gsGetFormsToPrint): per
 -- entity, order type and print type, limited to customers, a customer group, a print group, a
--- division, a user or a collection type. Issue 26's sales order 2600061 of customer group
--- Fachhandel prints form 6601; form 2600081 is for the group Industrie.
+-- division, a user or a collection type. Issue 26's sales order 2600061 (order type 2601) of
+-- customer group Fachhandel prints form 6601; form 2600081 is for the group Industrie.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdPrintVariantsConfig (JobID integer PRIMARY KEY, EntityName varchar(50), OrderTypeID integer NOT NULL DEFAULT 0,
   PrintType varchar(20), FormID integer NOT NULL DEFAULT 0, SmartReportID integer NOT NULL DEFAULT 0, PrintInfoText varchar(255),
@@ -4124,9 +4124,9 @@ CREATE TABLE IF NOT EXISTS tdPrintVariantsConfig (JobID integer PRIMARY KEY, Ent
   PrintGroupID integer NOT NULL DEFAULT 0, CustomerFrom integer, CustomerTo integer, CollectionType varchar(50));
 INSERT INTO tdPrintForms (FormID, FormDesc) VALUES (2600081, 'Auftrag Industrie') ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, CustomerNumber, CustomerGroup, DivisionNr, CurrUnit) VALUES
-  (2600061, '2600061', 2, 12211, 'K-12211', 'Fachhandel', 1, 'EUR') ON CONFLICT DO NOTHING;
+  (2600061, '2600061', 2601, 12211, 'K-12211', 'Fachhandel', 1, 'EUR') ON CONFLICT DO NOTHING;
 INSERT INTO tdPrintVariantsConfig (JobID, EntityName, OrderTypeID, PrintType, FormID, CustomerGroup) VALUES
-  (2600071, 'SalesOrders', 2, 'Direct', 6601, 'Fachhandel'), (2600072, 'SalesOrders', 2, 'Direct', 2600081, 'Industrie') ON CONFLICT DO NOTHING;
+  (2600071, 'SalesOrders', 2601, 'Direct', 6601, 'Fachhandel'), (2600072, 'SalesOrders', 2601, 'Direct', 2600081, 'Industrie') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- Issue 26: the reporting page rows of the reports nothing named yet: 041's HRM lists, 045's
