@@ -358,7 +358,8 @@ CREATE TABLE tdProducts (
   MainSupplier   integer NOT NULL DEFAULT 0,
   ManufacturerID integer NOT NULL DEFAULT 0,
   OriginCountry  varchar(10),
-  ABCCategory    varchar(10)
+  ABCCategory    varchar(10),
+  MemoText       text
 );
 CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255), ProductGroupDesc varchar(100),
   InActive smallint NOT NULL DEFAULT 0);
@@ -698,14 +699,15 @@ CREATE TABLE IF NOT EXISTS tdPeriods (Period integer PRIMARY KEY, PeriodDesc var
 CREATE TABLE IF NOT EXISTS tsUserPreferences (Preference varchar(255), UserName varchar(50), PrefValue text, PRIMARY KEY (Preference, UserName));
 CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY);
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Name1 varchar(100);
-CREATE TABLE IF NOT EXISTS tdSuppliers (SupplierID integer PRIMARY KEY, MatchcodeAdd varchar(100), ABCCategory varchar(10));
+CREATE TABLE IF NOT EXISTS tdSuppliers (SupplierID integer PRIMARY KEY, MatchcodeAdd varchar(100), ABCCategory varchar(10), PriceType integer NOT NULL DEFAULT 0,
+  Division integer NOT NULL DEFAULT 0);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierNumber varchar(50);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0;
 -- 053: cost centres and objectives, cost booking sessions and positions, their cost postings
 CREATE TABLE IF NOT EXISTS tdBaseNumberFormats (EntityName varchar(100) PRIMARY KEY);
 ALTER TABLE tdBaseNumberFormats ADD COLUMN IF NOT EXISTS NumberPrefix varchar(20);
 CREATE TABLE IF NOT EXISTS tdImpersonalAccounts (AccountID integer PRIMARY KEY, AccountNumber varchar(20), AccountDesc varchar(100),
-  CostCenter integer NOT NULL DEFAULT 0);
+  CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0);
 CREATE TABLE tdCostCenter (CostCenterID integer PRIMARY KEY, CostCenterNumber varchar(20));
 CREATE TABLE tdCostObjectives (CostObjectiveID integer PRIMARY KEY, CostObjectiveNumber varchar(20));
 CREATE TABLE tdCostBookingSessions (SessionID serial PRIMARY KEY, SessionDesc varchar(255), CostType integer, UserName varchar(50),
@@ -2059,7 +2061,7 @@ CREATE TABLE IF NOT EXISTS tsTempPPSScheduling (UserInitials varchar(50), PPSJou
 CREATE TABLE IF NOT EXISTS tdPPSJournalOrderPosStates (PPSJournalPosID integer PRIMARY KEY, PPSJournalID integer NOT NULL DEFAULT 0, PPSOrderPosID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdResourceGroupAllocations (AllocationID integer PRIMARY KEY, PPSOrderWorkplanPosID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdResourceCatalogAllocations (AllocationID integer PRIMARY KEY, PPSOrderWorkplanPosID integer NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdWorkProcesses (WorkProcessID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdWorkProcesses (WorkProcessID integer PRIMARY KEY, WorkCenterID integer NOT NULL DEFAULT 0);
 ALTER TABLE tdWorkProcesses ADD COLUMN IF NOT EXISTS WorkProcessNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdComponentTimeTypes (ComponentTimeTypeID integer PRIMARY KEY, TimeDesc varchar(100));
 ALTER TABLE tdResourcePlannings ADD COLUMN IF NOT EXISTS IsReadOnly smallint NOT NULL DEFAULT 0;
@@ -2127,7 +2129,7 @@ CREATE TABLE IF NOT EXISTS tdPurchaseOrderPayments (OrderID integer, PaymentCond
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderApprovals (ApprovalID integer PRIMARY KEY, MinOrderSum numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderApprovalLevels (ApprovalID integer, LevelID integer, PRIMARY KEY (ApprovalID, LevelID));
 CREATE TABLE IF NOT EXISTS tsTempDispoProductPlanning (OrderPosID integer, ProductID integer, BaseQuantity numeric(19,4), UserName varchar(50));
-CREATE TABLE IF NOT EXISTS tdProductSuppliers (ProductID integer, SupplierID integer, Price numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0,
+CREATE TABLE IF NOT EXISTS tdProductSuppliers (ProductID integer, SupplierID integer, ProductPurchaseNumber varchar(100), Price numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductID, SupplierID));
 -- Purchase proposals
 CREATE TABLE IF NOT EXISTS tdPurchaseProposalBatches (BatchID integer PRIMARY KEY, BatchDesc varchar(100), BatchType integer NOT NULL DEFAULT 0,
@@ -4105,7 +4107,7 @@ CREATE TABLE IF NOT EXISTS tdProductCustomerVariants (CustomerID integer, Varian
 CREATE TABLE IF NOT EXISTS tdDocumentCatalogs (CatalogID integer PRIMARY KEY, CatalogDesc varchar(255), CatalogTree varchar(255));
 CREATE TABLE IF NOT EXISTS tdDocumentCatalogDocuments (CatalogID integer, DocumentID integer);
 CREATE TABLE IF NOT EXISTS tdEUVATCheck (CustomerID integer, SupplierID integer, EUVATNumber varchar(50), TaxEUCountry varchar(10), EUVATErrorCode integer,
-  CheckDate timestamp);
+  EUVATCheckDate timestamp);
 CREATE TABLE IF NOT EXISTS tdEUVATErrorCode (CodeID integer PRIMARY KEY, Description varchar(255));
 CREATE TABLE IF NOT EXISTS tdTaxBusinessPartners (TaxID integer PRIMARY KEY, TaxDesc varchar(100), SalesTax smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdIndustrySectorGroups (IndustryGroupName varchar(50) PRIMARY KEY, IndustryGroupDesc varchar(100));
