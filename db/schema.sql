@@ -229,7 +229,8 @@ CREATE TABLE tsDocumentTypes (
   DocumentTypeID      integer PRIMARY KEY,
   DocumentTypeDescIIS varchar(100),
   DocumentExtension   varchar(20),
-  ShowAsHTML          smallint NOT NULL DEFAULT 0
+  ShowAsHTML          smallint NOT NULL DEFAULT 0,
+  TypeDescription     varchar(100)
 );
 
 CREATE TABLE tdDocuments (
@@ -1616,7 +1617,8 @@ INSERT INTO tdComponents (ComponentID, DescriptionText) VALUES (9301, 'Gehäuse'
 INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentID) VALUES (930101, 3, 9351, 9301) ON CONFLICT DO NOTHING;
 -- 051 WorkCenters: a work center with its resource.
 CREATE TABLE IF NOT EXISTS tdWorkcenters (WorkcenterID integer PRIMARY KEY, WorkCenterNumber varchar(50), Name1 varchar(100),
-  ResourceID integer NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0, CreationDate timestamp, CreationUser varchar(50));
+  ResourceID integer NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0, CreationDate timestamp, CreationUser varchar(50), Name2 varchar(100),
+  WorkCenterGroupName varchar(50));
 INSERT INTO tdWorkcenters (WorkcenterID, WorkCenterNumber, Name1, ResourceID) VALUES (9361, 'AP-1', 'Drehbank', 7) ON CONFLICT DO NOTHING;
 
 -- 160 Sys.Workflow: rules for a workflow event, their conditions, the action types and the
@@ -2061,7 +2063,8 @@ CREATE TABLE IF NOT EXISTS tsTempPPSScheduling (UserInitials varchar(50), PPSJou
 CREATE TABLE IF NOT EXISTS tdPPSJournalOrderPosStates (PPSJournalPosID integer PRIMARY KEY, PPSJournalID integer NOT NULL DEFAULT 0, PPSOrderPosID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdResourceGroupAllocations (AllocationID integer PRIMARY KEY, PPSOrderWorkplanPosID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdResourceCatalogAllocations (AllocationID integer PRIMARY KEY, PPSOrderWorkplanPosID integer NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdWorkProcesses (WorkProcessID integer PRIMARY KEY, WorkCenterID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWorkProcesses (WorkProcessID integer PRIMARY KEY, WorkCenterID integer NOT NULL DEFAULT 0, WorkProcessNumber varchar(50),
+  Name1 varchar(100), Name2 varchar(100), WorkProcessGroup varchar(50));
 ALTER TABLE tdWorkProcesses ADD COLUMN IF NOT EXISTS WorkProcessNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdComponentTimeTypes (ComponentTimeTypeID integer PRIMARY KEY, TimeDesc varchar(100));
 ALTER TABLE tdResourcePlannings ADD COLUMN IF NOT EXISTS IsReadOnly smallint NOT NULL DEFAULT 0;
@@ -4107,7 +4110,7 @@ CREATE TABLE IF NOT EXISTS tdProductCustomerVariants (CustomerID integer, Varian
 CREATE TABLE IF NOT EXISTS tdDocumentCatalogs (CatalogID integer PRIMARY KEY, CatalogDesc varchar(255), CatalogTree varchar(255));
 CREATE TABLE IF NOT EXISTS tdDocumentCatalogDocuments (CatalogID integer, DocumentID integer);
 CREATE TABLE IF NOT EXISTS tdEUVATCheck (CustomerID integer, SupplierID integer, EUVATNumber varchar(50), TaxEUCountry varchar(10), EUVATErrorCode integer,
-  EUVATCheckDate timestamp);
+  EUVATCheckDate timestamp, EUVATValidFrom timestamp, EUVATValidTill timestamp, EUVATResultName varchar(10));
 CREATE TABLE IF NOT EXISTS tdEUVATErrorCode (CodeID integer PRIMARY KEY, Description varchar(255));
 CREATE TABLE IF NOT EXISTS tdTaxBusinessPartners (TaxID integer PRIMARY KEY, TaxDesc varchar(100), SalesTax smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdIndustrySectorGroups (IndustryGroupName varchar(50) PRIMARY KEY, IndustryGroupDesc varchar(100));
