@@ -4303,3 +4303,12 @@ CREATE TABLE IF NOT EXISTS tdCommissions (CommissionGroup varchar(50), CustomerG
 CREATE TABLE IF NOT EXISTS tdCommissionPaymentBatches (BatchID integer PRIMARY KEY, BatchDesc varchar(255), BatchDate timestamp);
 CREATE TABLE IF NOT EXISTS tdCommissionPayments (BatchID integer, CommissionID integer, CommissionFactor numeric(19,4) NOT NULL DEFAULT 0,
   CommissionValue numeric(19,4) NOT NULL DEFAULT 0, PaymentDate timestamp, PaymentValue numeric(19,4) NOT NULL DEFAULT 0);
+-- 070's report field types that no row named: pictures of an address and a product, a horizontal
+-- rule, the dialog and a parameter of a data source.
+INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES
+  (2601, 'AddressMainPicture', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.AddressMainPicture'),
+  (2602, 'ProductMainPicture', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.ProductMainPicture'),
+  (2603, 'HorizontalRule', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.HorizontalRule'),
+  (2604, 'DataSourceDialog', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.DataSourceDialog'),
+  (2605, 'DataSourceParam', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.DataSourceParam')
+  ON CONFLICT DO NOTHING;
