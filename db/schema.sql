@@ -59,6 +59,7 @@ CREATE TABLE tsInstanceParams (ParamName varchar(100) PRIMARY KEY, DateValue tim
 
 CREATE TABLE tsUsers (
   UserInitials      varchar(50) PRIMARY KEY,
+  UserLanguage      varchar(10),
   UserName          varchar(100),
   UserDesc          varchar(255),
   UserPwd           varchar(255),
@@ -160,6 +161,8 @@ CREATE TABLE tsClientSysLocks (
 );
 
 CREATE TABLE tsSysLocks (LockName varchar(100) PRIMARY KEY, LockDesc varchar(255));
+-- Dictionary.gsGetDBFieldDescription: a column's description (per table or for every table).
+CREATE TABLE tsDBFieldDescriptions (TableName varchar(100), FieldName varchar(100), FieldDesc varchar(255));
 
 CREATE TABLE tsPlaceholders (
   PlaceholderName             varchar(100) PRIMARY KEY,
@@ -186,7 +189,6 @@ CREATE TABLE tsPlaceholders (
 -- The program's constants (GeneralProperties.gvntGetSysConstant) and the descriptions of table
 -- columns (Dictionary.gsGetDBFieldDescription).
 CREATE TABLE tsSysConstants (ConstantName varchar(100) PRIMARY KEY, ConstantValue text);
-CREATE TABLE tsDBFieldDescriptions (TableName varchar(255), FieldName varchar(255), FieldDesc varchar(255), PRIMARY KEY (TableName, FieldName));
 
 -- ---------------------------------------------------------------------------------------------
 -- 159 Sys.Permissions: base data, task permissions, user groups, add-in modules
@@ -272,7 +274,8 @@ CREATE TABLE tsDocumentTypes (
   DocumentTypeID      integer PRIMARY KEY,
   DocumentTypeDescIIS varchar(100),
   DocumentExtension   varchar(20),
-  ShowAsHTML          smallint NOT NULL DEFAULT 0
+  ShowAsHTML          smallint NOT NULL DEFAULT 0,
+  TypeDescription     varchar(100)
 );
 
 -- A personal document folder's owner (DocPermissions.gbCheckFolderPermission) and the users given
@@ -419,9 +422,13 @@ CREATE TABLE tdProducts (
   ProductGroup   varchar(100),
   MainSupplier   integer NOT NULL DEFAULT 0,
   ManufacturerID integer NOT NULL DEFAULT 0,
-  ProductionUnit varchar(50)
+  ProductionUnit varchar(50),
+  OriginCountry  varchar(10),
+  ABCCategory    varchar(10),
+  MemoText       text
 );
-CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255), ProductGroupDesc varchar(255), PriceGroup varchar(50));
+CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, ProductGroupTree varchar(255), ProductGroupDesc varchar(255), PriceGroup varchar(50),
+  InActive smallint NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- Rows: the database, its administrator and one client session as a successful login leaves
@@ -591,7 +598,8 @@ CREATE TABLE tdComponentPos (
   ComponentPosTypeID integer NOT NULL DEFAULT 0,
   ReferenceKeyID     integer NOT NULL DEFAULT 0,
   ComponentPosUnit   varchar(50),
-  BaseUnit           varchar(50)
+  BaseUnit           varchar(50),
+  IsQuantityFixed    smallint NOT NULL DEFAULT 0
 );
 -- 158 Dictionary.gsTranslate looks the messages up here for a session language other than the
 -- internal one (the seeded session's "DE").
@@ -651,8 +659,10 @@ CREATE TABLE tsChangeLog (
 );
 CREATE TABLE tsChangeLogValues (LogID integer, FieldName varchar(100), ValueOld varchar(4000), ValueNew varchar(4000));
 CREATE TABLE tsAddressEntities (EntityName varchar(100) PRIMARY KEY, AddressIDField varchar(100));
-CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY);
-CREATE TABLE IF NOT EXISTS tdCustomers (CustomerID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdAddresses (AddressID integer PRIMARY KEY, VisitGroupID integer, Communication1 varchar(100), Communication2 varchar(100),
+  Communication3 varchar(100), Communication4 varchar(100));
+CREATE TABLE IF NOT EXISTS tdCustomers (CustomerID integer PRIMARY KEY, OrderCycle integer, OrderCycleDelayDate timestamp, SalesDistrictID integer,
+  TourID integer, OrderCycleDelayDateText varchar(255), LastActivity timestamp, PrintVariants integer NOT NULL DEFAULT 0);
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0;
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Name1 varchar(255);
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS Name2 varchar(255);
@@ -696,7 +706,8 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
 CREATE TABLE tdDimensionTypes (DimensionTypeID integer PRIMARY KEY, DimensionTypeDesc varchar(100), IsCharge smallint NOT NULL DEFAULT 0, IsSerialNumber smallint NOT NULL DEFAULT 0);
 CREATE TABLE tdDimensions (DimensionID integer PRIMARY KEY, DimensionName varchar(100), DimensionDesc varchar(255), DimensionType integer NOT NULL DEFAULT 0, Mandetory smallint NOT NULL DEFAULT -1, OrderIndex integer NOT NULL DEFAULT 0);
 CREATE TABLE tdDimensionValues (ValueID integer PRIMARY KEY, DimensionID integer, ValueDesc varchar(255), OrderIndex integer NOT NULL DEFAULT 0);
-CREATE TABLE tdCharges (ChargeID integer PRIMARY KEY, ChargeNumber varchar(100), ProductID integer);
+CREATE TABLE tdCharges (ChargeID integer PRIMARY KEY, ChargeNumber varchar(100), ProductID integer, DimensionID integer NOT NULL DEFAULT 0,
+  IdentGroup integer NOT NULL DEFAULT 0, ExpirationDate timestamp);
 CREATE TABLE tdProductDimensions (
   ProductID   integer,
   DimensionID integer,
@@ -713,6 +724,7 @@ CREATE TABLE tdProductVariants (
   VariantText           text,
   IsExpired             smallint NOT NULL DEFAULT 0,
   MainVariantID         integer NOT NULL DEFAULT 0,
+  EANNumber             varchar(50),
   DimensionCombinations varchar(100)
 );
 CREATE TABLE tdDimensionCombinations (VariantID integer, DimensionID integer, DimensionValueID integer, PRIMARY KEY (VariantID, DimensionID));
@@ -756,12 +768,14 @@ CREATE TABLE IF NOT EXISTS tdPeriods (Period integer PRIMARY KEY, PeriodDesc var
   PeriodClosed smallint NOT NULL DEFAULT 0, PeriodLocked smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tsUserPreferences (Preference varchar(255), UserName varchar(50), PrefValue text, PRIMARY KEY (Preference, UserName));
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Name1 varchar(100);
-CREATE TABLE IF NOT EXISTS tdSuppliers (SupplierID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdSuppliers (SupplierID integer PRIMARY KEY, MatchcodeAdd varchar(100), ABCCategory varchar(10), PriceType integer NOT NULL DEFAULT 0,
+  Division integer NOT NULL DEFAULT 0);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierNumber varchar(50);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0;
 -- 053: cost centres and objectives, cost booking sessions and positions, their cost postings
 ALTER TABLE tdBaseNumberFormats ADD COLUMN IF NOT EXISTS NumberPrefix varchar(20);
-CREATE TABLE IF NOT EXISTS tdImpersonalAccounts (AccountID integer PRIMARY KEY, AccountNumber varchar(20), AccountDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdImpersonalAccounts (AccountID integer PRIMARY KEY, AccountNumber varchar(20), AccountDesc varchar(100),
+  CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0);
 CREATE TABLE tdCostCenter (CostCenterID integer PRIMARY KEY, CostCenterNumber varchar(20));
 CREATE TABLE tdCostObjectives (CostObjectiveID integer PRIMARY KEY, CostObjectiveNumber varchar(20));
 CREATE TABLE tdCostBookingSessions (SessionID serial PRIMARY KEY, SessionDesc varchar(255), CostType integer, UserName varchar(50),
@@ -918,6 +932,7 @@ CREATE TABLE tdProductCustomers (
   PriceDecimals integer NOT NULL DEFAULT -1,
   CurrUnit      varchar(10),
   CustomerUnit  varchar(50),
+  PriceDate     timestamp,
   PRIMARY KEY (CustomerID, ProductID)
 );
 CREATE TABLE tdProductCustomerPrices (
@@ -1262,7 +1277,19 @@ INSERT INTO tsUserCombo (UserComboName, BusinessComponent, BusinessTaskFullName)
 ALTER TABLE tsUsers ADD COLUMN IF NOT EXISTS UserEMail varchar(255);
 UPDATE tsUsers SET UserEMail = 'employee@example.org' WHERE UserInitials = 'EMP';
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS EMail varchar(255), ADD COLUMN IF NOT EXISTS Matchcode varchar(100);
-CREATE TABLE IF NOT EXISTS tdEmployees (EmployeeID integer PRIMARY KEY, AddressID integer, UserAccount varchar(50));
+CREATE TABLE IF NOT EXISTS tdEmployees (EmployeeID integer PRIMARY KEY, AddressID integer, UserAccount varchar(50),
+  -- the HRM master data that 041's employee lists read
+  EmployeeGroup varchar(50), EmployeeState integer NOT NULL DEFAULT 0, Division integer NOT NULL DEFAULT 0, Birthdate timestamp, Sex integer NOT NULL DEFAULT 0,
+  BirthLocation varchar(100), BirthLand varchar(50), BfaNumber varchar(50), FamilyStatus integer NOT NULL DEFAULT 0, Nationality varchar(50),
+  EmploymentPermit varchar(100), IsDisabled smallint NOT NULL DEFAULT 0, IsDisabledPercent numeric(19,4) NOT NULL DEFAULT 0, EntryDate timestamp, ExitDate timestamp,
+  Calc1 numeric(19,4) NOT NULL DEFAULT 0, Calc2 numeric(19,4) NOT NULL DEFAULT 0, Calc3 numeric(19,4) NOT NULL DEFAULT 0, Confession varchar(50),
+  ConfessionPartner varchar(50), Education integer NOT NULL DEFAULT 0, ProfessionID integer NOT NULL DEFAULT 0, EmploymentFunctionID integer NOT NULL DEFAULT 0,
+  EmploymentSubOfficeID integer NOT NULL DEFAULT 0, PSAID integer NOT NULL DEFAULT 0, BatchNumberID integer NOT NULL DEFAULT 0, FederalStateID integer NOT NULL DEFAULT 0,
+  FinancialOfficeID integer NOT NULL DEFAULT 0, HealthInsuranceCompanyID integer NOT NULL DEFAULT 0, IsFreeHealthInsuranceMember smallint NOT NULL DEFAULT 0,
+  HolidayEntitlement numeric(19,4) NOT NULL DEFAULT 0, HourIncomingGross numeric(19,4) NOT NULL DEFAULT 0, MonthlyIncomingGross numeric(19,4) NOT NULL DEFAULT 0,
+  TaxationClass integer NOT NULL DEFAULT 0, TaxationChildFree numeric(19,4) NOT NULL DEFAULT 0, TaxationFreeAmountMonth numeric(19,4) NOT NULL DEFAULT 0,
+  TaxationFreeAmountYear numeric(19,4) NOT NULL DEFAULT 0, BankIdentifierID integer NOT NULL DEFAULT 0, BankInstitutAccountNumber varchar(50),
+  BankInstitutAccountOwnerName varchar(100), BankInstitutAccountOwnerPostalCode varchar(20), BankInstitutAccountOwnerCity varchar(100));
 CREATE TABLE IF NOT EXISTS tdContacts (ContactID integer PRIMARY KEY, AddressID integer, EMail varchar(255), Matchcode varchar(100));
 CREATE TABLE IF NOT EXISTS tdMailingLists (MailingListID integer PRIMARY KEY, MailingListDesc varchar(255), EMail varchar(255));
 INSERT INTO tdAddresses (AddressID, EMail, Matchcode) VALUES (9770, 'sales@example.org', 'Sales') ON CONFLICT DO NOTHING;
@@ -1749,15 +1776,20 @@ ON CONFLICT DO NOTHING;
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS AddressNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdLeads (LeadID integer PRIMARY KEY, AddressID integer, LeadNumber varchar(50), FirstContactDate timestamp,
   LeadDesc varchar(255), LeadSource integer, LeadState integer, Result integer NOT NULL DEFAULT 0, OpportunityID integer,
-  RepresentativeID integer, TransferDate timestamp, MemoText text);
+  RepresentativeID integer, TransferDate timestamp, MemoText text, NextDueDate timestamp, UserName varchar(50), PartnerID integer,
+  SenderPartnerID integer, LostCompetitorID integer, LostCompetitorText text, LostReasonText text, Priority integer NOT NULL DEFAULT 0,
+  LastContactDate timestamp, CreationDate timestamp, ChangeDate timestamp);
 CREATE TABLE IF NOT EXISTS tdLeadSources (SourceID integer PRIMARY KEY, SourceDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdLeadStates (StateID integer PRIMARY KEY, StateDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdCompetitors (CompetitorID integer PRIMARY KEY, AddressID integer, CompetitorNumber varchar(50));
 CREATE TABLE IF NOT EXISTS tdLeadCompetitors (LeadID integer, CompetitorID integer);
-CREATE TABLE IF NOT EXISTS tdRepresentatives (RepresentativeID integer PRIMARY KEY, AddressID integer, InActive smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdRepresentatives (RepresentativeID integer PRIMARY KEY, AddressID integer, InActive smallint NOT NULL DEFAULT 0,
+  MatchcodeAdd varchar(100), CommissionGroup varchar(50), CommissionFactor numeric(19,4) NOT NULL DEFAULT 0, Division integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPartners (PartnerID integer PRIMARY KEY, AddressID integer);
-CREATE TABLE IF NOT EXISTS tdLeadTransfers (LeadID integer, PartnerID integer, TransferDate timestamp, TransferState integer);
-CREATE TABLE IF NOT EXISTS tdSalesOpportunities (OpportunityID integer PRIMARY KEY, OpportunityDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdLeadTransfers (LeadID integer, PartnerID integer, TransferDate timestamp, TransferState integer, Result integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOpportunities (OpportunityID integer PRIMARY KEY, OpportunityDesc varchar(255), OpportunityDescText text,
+  AccessFlag integer NOT NULL DEFAULT 0, ChangeDate timestamp, Completed smallint NOT NULL DEFAULT 0, CRMProjectID integer, ProjectID integer,
+  LossReason varchar(50), LossReasonText text, OrderID integer, SalesPhaseID integer);
 INSERT INTO tdAddresses (AddressID, Matchcode, AddressNumber) VALUES (12401, 'Kunde A', '12401'), (12402, 'Kunde B', '12402'),
   (12403, 'Vertreter V', '12403'), (12404, 'Partner P', '12404') ON CONFLICT DO NOTHING;
 INSERT INTO tdLeadSources VALUES (1, 'Messe') ON CONFLICT DO NOTHING;
@@ -1848,8 +1880,10 @@ ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CustomerNumber varchar(50), ADD
   ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS RepresentativeNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdCustomerGroups (CustomerGroupName varchar(50) PRIMARY KEY, CustomerGroupTree varchar(255),
-  DiscountListID integer NOT NULL DEFAULT 0, PriceGroup varchar(50));
-CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceListDesc varchar(100), NoDiscounts smallint NOT NULL DEFAULT 0);
+  DiscountListID integer NOT NULL DEFAULT 0, PriceGroup varchar(50),
+  CustomerGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceListDesc varchar(100), NoDiscounts smallint NOT NULL DEFAULT 0,
+  PriceListType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdDiscountLists (DiscountListID integer PRIMARY KEY, DiscountListDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY, ConditionDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
@@ -1862,7 +1896,8 @@ ALTER TABLE tdDiscountLists ADD COLUMN IF NOT EXISTS DiscountListType integer NO
   ADD COLUMN IF NOT EXISTS ActionDiscountList integer;
 ALTER TABLE tdCustomerGroups ADD COLUMN IF NOT EXISTS PriceListID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DiscountListID integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdDiscountMatrixMain (MainMatrixID integer PRIMARY KEY, MatrixDesc varchar(100), DiscountMatrixType integer NOT NULL DEFAULT 0,
-  BaseDiscountMatrix integer NOT NULL DEFAULT 0, ActionDiscountMatrix integer);
+  BaseDiscountMatrix integer NOT NULL DEFAULT 0, ActionDiscountMatrix integer,
+  MainMatrixDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPriceGroupsProducts (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPriceMatrix (MatrixID integer PRIMARY KEY, PriceGroupProduct varchar(50), PriceGroupCustomer varchar(50),
   Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0);
@@ -1871,7 +1906,8 @@ CREATE TABLE IF NOT EXISTS tdDiscountMatrix (MatrixID integer PRIMARY KEY, Price
 CREATE TABLE IF NOT EXISTS tdDeliveryExports (FormatName varchar(100) PRIMARY KEY, FormatDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdDeliveryExportColumns (FormatName varchar(100), PosIndex integer NOT NULL DEFAULT 0, ColName varchar(100));
 CREATE TABLE IF NOT EXISTS tdSalesOrderContractOrders (ContractOrderID integer PRIMARY KEY, ContractID integer, OrderType integer NOT NULL DEFAULT 0,
-  PrintQuantity integer NOT NULL DEFAULT 0, ContractTermID integer NOT NULL DEFAULT 0, BatchPrint smallint NOT NULL DEFAULT 0, DueDateFirst smallint NOT NULL DEFAULT 0);
+  PrintQuantity integer NOT NULL DEFAULT 0, ContractTermID integer NOT NULL DEFAULT 0, BatchPrint smallint NOT NULL DEFAULT 0, DueDateFirst smallint NOT NULL DEFAULT 0,
+  OrderID integer);
 CREATE TABLE IF NOT EXISTS tdCollectiveInvoiceTypes (InvoiceName varchar(50) PRIMARY KEY, InvoiceDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdBankData (BankDataID integer PRIMARY KEY, CustomerID integer, BankIBAN varchar(34), BankBIC varchar(11),
   SEPAMandat varchar(50), SEPADate timestamp, BankAccountOwner varchar(100), SEPASequenceType integer NOT NULL DEFAULT 0,
@@ -1945,8 +1981,10 @@ ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS OpenItemID integer, A
 ALTER TABLE tdPaymentDebtBatchPos ADD COLUMN IF NOT EXISTS OpenItemID integer, ADD COLUMN IF NOT EXISTS OpenItemChanged smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdTransferAccounting (TransferID integer PRIMARY KEY, ItemType integer, ItemID integer, TransferStatus smallint NOT NULL DEFAULT 0,
   DivisionNr integer, BookingDate timestamp, ExternalID varchar(255), UserName varchar(50), CreationDate timestamp);
-CREATE TABLE IF NOT EXISTS tdTransferAccountingBatches (BatchID integer PRIMARY KEY, DivisionNr integer, TransferType integer, UserName varchar(50), CreationDate timestamp);
-CREATE TABLE IF NOT EXISTS tdTransferAccountingBatchItems (BatchItemID integer PRIMARY KEY, BatchID integer, TransferID integer, TransferStatus smallint);
+CREATE TABLE IF NOT EXISTS tdTransferAccountingBatches (BatchID integer PRIMARY KEY, DivisionNr integer, TransferType integer, UserName varchar(50), CreationDate timestamp,
+  BatchDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdTransferAccountingBatchItems (BatchItemID integer PRIMARY KEY, BatchID integer, TransferID integer, TransferStatus smallint,
+  TransferDate timestamp, ErrorMessage text);
 CREATE TABLE IF NOT EXISTS tdTransferAccountingFileGroups (FileGroupID integer PRIMARY KEY, DivisionNr integer, CreationDate timestamp, CreationUser varchar(50),
   FileGroupShortDesc varchar(20), FileGroupDesc varchar(255), ApplicationID integer, BatchID integer);
 CREATE TABLE IF NOT EXISTS tdTransferAccountingFiles (FileID integer PRIMARY KEY, FileGroupID integer, FileName varchar(255), "binary" smallint NOT NULL DEFAULT 0,
@@ -1975,9 +2013,11 @@ ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS AllowNegative integer NOT NULL D
 ALTER TABLE tdWarehouses ADD COLUMN IF NOT EXISTS AllowNegative integer NOT NULL DEFAULT 2,
   ADD COLUMN IF NOT EXISTS WarehouseType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehousePrio integer NOT NULL DEFAULT 0;
 ALTER TABLE tdProductStockInfo ADD COLUMN IF NOT EXISTS MainWarehouse integer, ADD COLUMN IF NOT EXISTS Stock numeric(19,4) NOT NULL DEFAULT 0;
-CREATE TABLE IF NOT EXISTS tdProductTypes (ProductTypeID integer PRIMARY KEY, ProductTypeDesc varchar(100), IsStock smallint NOT NULL DEFAULT -1);
+CREATE TABLE IF NOT EXISTS tdProductTypes (ProductTypeID integer PRIMARY KEY, ProductTypeDesc varchar(100), IsStock smallint NOT NULL DEFAULT -1,
+  IsResourceList smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdDivisions (DivisionID integer PRIMARY KEY, MenuText varchar(100), MenuColor varchar(50), DefaultWarehouse integer NOT NULL DEFAULT 0,
-  PricelistID integer NOT NULL DEFAULT 0, DiscountlistID integer NOT NULL DEFAULT 0);
+  PricelistID integer NOT NULL DEFAULT 0, DiscountlistID integer NOT NULL DEFAULT 0,
+  DivisionDesc varchar(100));
 INSERT INTO tdDivisions (DivisionID) VALUES (1) ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdWarehouseTypes (WarehouseTypeID integer PRIMARY KEY, WarehouseTypeDesc varchar(100),
   HasStocks smallint NOT NULL DEFAULT -1, Blocked smallint NOT NULL DEFAULT 0, WithSubWarehouses integer NOT NULL DEFAULT 0);
@@ -2033,7 +2073,8 @@ CREATE TABLE IF NOT EXISTS tdProductUnitVariants (VariantID integer, ProductID i
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS LockTypes integer, ADD COLUMN IF NOT EXISTS MemoText text;
 -- 100 (issue 27): the tables that a product copy (ProductMain) copies beside those made elsewhere:
 -- a set's parts, the customer discounts, the sales and purchase budgets of a product; the lock types.
-CREATE TABLE IF NOT EXISTS tdProductCombinations (MainProductID integer, SubProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 1);
+CREATE TABLE IF NOT EXISTS tdProductCombinations (MainProductID integer, SubProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 1,
+  ComponentID integer, ProductID integer, VersionID integer NOT NULL DEFAULT 0, Unit varchar(50), DrawingNumber varchar(100), DescriptionText text, Status integer NOT NULL DEFAULT 0, ChangeReason varchar(255), CreationDate timestamp, ChangeDate timestamp);
 CREATE TABLE IF NOT EXISTS tdBudgetSalesProducts (ProductID integer, DivisionNr integer NOT NULL DEFAULT 0, SalesPeriod integer, CombinationsMark integer NOT NULL DEFAULT 0,
   QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdBudgetPurchaseProducts (ProductID integer, DivisionNr integer NOT NULL DEFAULT 0, PurchasePeriod integer,
@@ -2058,9 +2099,12 @@ CREATE TABLE IF NOT EXISTS tdSupplierProjectProductDiscounts (DiscountID integer
   Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductStockNotifications (ProductID integer, VariantID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0,
   StockNotification numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVariants (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdExternalProductionOrders (OrderID integer PRIMARY KEY, PurchaseOrderID integer NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdExternalProductionOrderPos (OrderPosID integer PRIMARY KEY, OrderID integer);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVariants (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0,
+  OrderID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdExternalProductionOrders (OrderID integer PRIMARY KEY, PurchaseOrderID integer NOT NULL DEFAULT 0,
+  OrderNumber varchar(50), OrderDesc varchar(255), OrderDate timestamp, DivisionNr integer NOT NULL DEFAULT 1, Completed smallint NOT NULL DEFAULT 0, ManualStockFlag smallint NOT NULL DEFAULT 0, PurchaseOrderPosID integer, VariantID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdExternalProductionOrderPos (OrderPosID integer PRIMARY KEY, OrderID integer,
+  ProductID integer, Unit varchar(50), Quantity numeric(19,4) NOT NULL DEFAULT 0, DeliveryQuantity numeric(19,4) NOT NULL DEFAULT 0, IsExternalProviding smallint NOT NULL DEFAULT 0, ShowProviding smallint NOT NULL DEFAULT 0, PPSOrderPosID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStockReservationInventory (ReservationPosAssignID integer, InventoryID integer, WarehouseID integer, VariantID integer NOT NULL DEFAULT 0,
   QuantityToAssigned numeric(19,4) NOT NULL DEFAULT 0, QuantityAssigned numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCountryGroups (CountryGroupName varchar(50) PRIMARY KEY, DefaultCustomer integer NOT NULL DEFAULT 0, WebshopDefault smallint NOT NULL DEFAULT 0,
@@ -2232,7 +2276,8 @@ INSERT INTO tdComponents (ComponentID, DescriptionText) VALUES (9301, 'Gehäuse'
 INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentID) VALUES (930101, 3, 9351, 9301) ON CONFLICT DO NOTHING;
 -- 051 WorkCenters: a work center with its resource.
 CREATE TABLE IF NOT EXISTS tdWorkcenters (WorkcenterID integer PRIMARY KEY, WorkCenterNumber varchar(50), Name1 varchar(100),
-  ResourceID integer NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0, CreationDate timestamp, CreationUser varchar(50));
+  ResourceID integer NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0, CreationDate timestamp, CreationUser varchar(50), Name2 varchar(100),
+  WorkCenterGroupName varchar(50));
 INSERT INTO tdWorkcenters (WorkcenterID, WorkCenterNumber, Name1, ResourceID) VALUES (9361, 'AP-1', 'Drehbank', 7) ON CONFLICT DO NOTHING;
 
 -- 160 Sys.Workflow: rules for a workflow event, their conditions, the action types and the
@@ -2553,7 +2598,7 @@ ALTER TABLE tdOpenItemsCredMain ADD COLUMN IF NOT EXISTS DivisionNr integer NOT 
   ADD COLUMN IF NOT EXISTS SumInvoicedCashDiscountable numeric(19,4) NOT NULL DEFAULT 0;
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierGroup varchar(50), ADD COLUMN IF NOT EXISTS IsPaymentBlocked smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdBaseNumberFormats ADD COLUMN IF NOT EXISTS NumberDigits integer NOT NULL DEFAULT 0;
-CREATE TABLE IF NOT EXISTS tdSupplierGroups (SupplierGroupName varchar(50) PRIMARY KEY, SupplierGroupTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupplierGroups (SupplierGroupName varchar(50) PRIMARY KEY, SupplierGroupTree varchar(255), SupplierGroupDesc varchar(100));
 ALTER TABLE tdBankDataS ADD COLUMN IF NOT EXISTS BankCollection smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdCollectionTypes (CollectionTypeID varchar(50) PRIMARY KEY, PaymentAllowed smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPaymentBaseData (BaseDataName varchar(100), DivisionNr integer, BaseDataValue varchar(255),
@@ -2620,7 +2665,10 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
 ALTER TABLE tdWPPages ADD COLUMN IF NOT EXISTS ShowInMenu smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsIntranetPage smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CheckRights smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ShowCondition integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS MenuAction varchar(100);
-CREATE TABLE IF NOT EXISTS tdSalesOrderPos (OrderPosID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdSalesOrderPos (OrderPosID integer PRIMARY KEY, NoTurnover smallint NOT NULL DEFAULT 0, PriceDecimals integer NOT NULL DEFAULT 2,
+  StockPosID integer NOT NULL DEFAULT 0, Weights numeric(19,4) NOT NULL DEFAULT 0, WeightUnit varchar(20), CostCenter integer NOT NULL DEFAULT 0,
+  CostObjective integer NOT NULL DEFAULT 0, ManufacturerNumber varchar(100), PosText text, PriceUnit numeric(19,4) NOT NULL DEFAULT 1,
+  RepresentativeID integer NOT NULL DEFAULT 0);
 ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS OrderID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosVariants (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0);
@@ -2717,10 +2765,10 @@ INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, ProductID, Quantity) VALUES (9
 -- ---------------------------------------------------------------------------------------------
 -- 016: sales statistics details with the groups they were booked under; the procedure
 -- spwfStatSalesReorg rebuilds the customer-group totals from a start period.
-CREATE TABLE IF NOT EXISTS tdStatSalesDetail (StatID integer PRIMARY KEY, SalesPeriod integer, CustomerID integer NOT NULL DEFAULT 0,
+CREATE TABLE IF NOT EXISTS tdStatSalesDetail (StatID integer PRIMARY KEY, SalesPeriod integer, CustomerID integer NOT NULL DEFAULT 0, OrderPosCombID integer NOT NULL DEFAULT 0,
   ProductID integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0, CustomerGroup varchar(50), ProductGroup varchar(50),
   RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, Turnover numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdStatSalesCustomerGroups (CustomerGroup varchar(50), SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+CREATE TABLE IF NOT EXISTS tdStatSalesCustomerGroups (CustomerGroup varchar(50), SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1, CombinationsMark smallint NOT NULL DEFAULT 0,
   Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Revenue numeric(19,4) NOT NULL DEFAULT 0);
 CREATE OR REPLACE FUNCTION spwfStatSalesReorg(lStartPeriod integer) RETURNS void LANGUAGE sql AS $$
   DELETE FROM tdStatSalesCustomerGroups WHERE SalesPeriod >= lStartPeriod;
@@ -2733,7 +2781,8 @@ INSERT INTO tdStatSalesDetail (StatID, SalesPeriod, CustomerID, CustomerGroup, T
 -- 016: purchase statistics details likewise; spwfStatPurchaseReorg rebuilds the supplier-group totals.
 CREATE TABLE IF NOT EXISTS tdStatPurchaseDetail (StatID integer PRIMARY KEY, PurchasePeriod integer, SupplierID integer NOT NULL DEFAULT 0,
   ProductID integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0, SupplierGroup varchar(50), ProductGroup varchar(50),
-  RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+  RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  OrderID integer, OrderPosID integer, PurchaseDate timestamp);
 CREATE TABLE IF NOT EXISTS tdStatPurchaseSupplierGroups (SupplierGroup varchar(50), PurchasePeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
   Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierGroup varchar(50);
@@ -2746,7 +2795,7 @@ $$;
 -- 090: monthly sales budgets per customer and the sales statistics of the year before.
 CREATE TABLE IF NOT EXISTS tdBudgetSalesCustomers (CustomerID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdStatSalesCustomers (CustomerID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+CREATE TABLE IF NOT EXISTS tdStatSalesCustomers (CustomerID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer, CombinationsMark smallint NOT NULL DEFAULT 0,
   Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Revenue numeric(19,4) NOT NULL DEFAULT 0);
 INSERT INTO tdPeriods (Period) SELECT 2024000 + m FROM generate_series(1, 12) m ON CONFLICT DO NOTHING;
 INSERT INTO tdStatSalesCustomers (CustomerID, SalesPeriod, Turnover) VALUES (12212, 2023003, 750) ON CONFLICT DO NOTHING;
@@ -2787,7 +2836,8 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
 -- the leads of the Leadlists report page (tsReportingPage) in a position block.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdSmartReports (ReportID int PRIMARY KEY, ReportDesc varchar(255), ReportWidth numeric(10,2),
-  ReportHeight numeric(10,2), DefaultFormat int DEFAULT 0, LanguageSelection int DEFAULT 0, ReportName varchar(100), PrintPages int DEFAULT 0);
+  ReportHeight numeric(10,2), DefaultFormat int DEFAULT 0, LanguageSelection int DEFAULT 0, ReportName varchar(100), PrintPages int DEFAULT 0,
+  ReportGroup int NOT NULL DEFAULT 0, ShowInMenu smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSmartReportSectionTypes (TypeID int PRIMARY KEY, TypeDesc varchar(100), FixSortIndex int DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSmartReportSections (SectionID int PRIMARY KEY, ReportID int, SectionDesc varchar(255),
   SectionHeight numeric(10,2), PosIndex int DEFAULT 0, SectionType int, ParentSectionID int DEFAULT 0, DataSource varchar(255),
@@ -2882,7 +2932,8 @@ CREATE TABLE IF NOT EXISTS tsTempPPSScheduling (UserInitials varchar(50), PPSJou
 CREATE TABLE IF NOT EXISTS tdPPSJournalOrderPosStates (PPSJournalPosID integer PRIMARY KEY, PPSJournalID integer NOT NULL DEFAULT 0, PPSOrderPosID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdResourceGroupAllocations (AllocationID integer PRIMARY KEY, PPSOrderWorkplanPosID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdResourceCatalogAllocations (AllocationID integer PRIMARY KEY, PPSOrderWorkplanPosID integer NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdWorkProcesses (WorkProcessID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdWorkProcesses (WorkProcessID integer PRIMARY KEY, WorkCenterID integer NOT NULL DEFAULT 0, WorkProcessNumber varchar(50),
+  Name1 varchar(100), Name2 varchar(100), WorkProcessGroup varchar(50));
 ALTER TABLE tdWorkProcesses ADD COLUMN IF NOT EXISTS WorkProcessNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdComponentTimeTypes (ComponentTimeTypeID integer PRIMARY KEY, TimeDesc varchar(100));
 ALTER TABLE tdResourcePlannings ADD COLUMN IF NOT EXISTS IsReadOnly smallint NOT NULL DEFAULT 0;
@@ -2917,7 +2968,8 @@ ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COL
   ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MinOrderValue numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderTypes (OrderType integer PRIMARY KEY, TypeDesc varchar(100), MenuPosition integer NOT NULL DEFAULT 0,
   Edition integer NOT NULL DEFAULT 0, WarehouseStock integer NOT NULL DEFAULT 0, IsBlanketOrder smallint NOT NULL DEFAULT 0,
-  StateInput integer NOT NULL DEFAULT 0, StateOutput integer NOT NULL DEFAULT 0);
+  StateInput integer NOT NULL DEFAULT 0, StateOutput integer NOT NULL DEFAULT 0,
+  IsOffer smallint NOT NULL DEFAULT 0, NumberRange varchar(50), TypeInitials varchar(10), RevenueStat integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrders (OrderID integer PRIMARY KEY, OrderNumber varchar(50), OrderType integer NOT NULL DEFAULT 0, OrderTypeDesc varchar(100),
   SupplierID integer NOT NULL DEFAULT 0, SupplierNumber varchar(50), Matchcode varchar(100), Taxation integer NOT NULL DEFAULT 0, CurrUnit varchar(10),
   CurrRate numeric(19,8) NOT NULL DEFAULT 1, OrderDate timestamp, BookingDate timestamp, DeliveryDate timestamp, DivisionNr integer NOT NULL DEFAULT 0,
@@ -2925,13 +2977,19 @@ CREATE TABLE IF NOT EXISTS tdPurchaseOrders (OrderID integer PRIMARY KEY, OrderN
   ReferenceOrderID integer NOT NULL DEFAULT 0, ReferenceOrderNumber varchar(50), ApprovalID integer NOT NULL DEFAULT 0, ApprovalLevelID integer NOT NULL DEFAULT 0,
   OrderSum numeric(19,4) NOT NULL DEFAULT 0, TaxSum numeric(19,4) NOT NULL DEFAULT 0, OrderSumGross numeric(19,4) NOT NULL DEFAULT 0,
   OrderSumCashDiscountable numeric(19,4) NOT NULL DEFAULT 0,
-  OrderCompleted smallint NOT NULL DEFAULT 0, MemoText text);
+  OrderCompleted smallint NOT NULL DEFAULT 0, MemoText text,
+  BookingPeriod integer, Completed smallint NOT NULL DEFAULT 0, OrderCompleted1 smallint NOT NULL DEFAULT 0, ManualOrderState integer NOT NULL DEFAULT 0, CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0, Country varchar(10), DeliveryDateConfirmation timestamp, MainReferenceNumber varchar(50), OrderTypeInitials varchar(10), PriceType integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0, SupplierGroup varchar(50), InvoiceJournal integer, TransferAccounting smallint NOT NULL DEFAULT 0, DeliveryCondition integer NOT NULL DEFAULT 0, PostalCode varchar(20), City varchar(100));
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPos (OrderPosID integer PRIMARY KEY, OrderID integer NOT NULL DEFAULT 0, PosIndex integer NOT NULL DEFAULT 0,
   PosNumber varchar(20), PosType integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0, ProductNumber varchar(100), Name1 varchar(255), Name2 varchar(255),
   PurchaseNumber varchar(100), PosText text, Quantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50),
   BaseUnit varchar(50), UnitConversion numeric(19,8) NOT NULL DEFAULT 1, Price numeric(19,4) NOT NULL DEFAULT 0, PriceUnit numeric(19,4) NOT NULL DEFAULT 0,
   Discount numeric(19,4) NOT NULL DEFAULT 0, PosTotal numeric(19,4) NOT NULL DEFAULT 0, TaxKey integer NOT NULL DEFAULT 0, DeliveryDate timestamp,
-  ProjectID integer NOT NULL DEFAULT 0, ReferencePosID integer NOT NULL DEFAULT 0, MainPosID integer NOT NULL DEFAULT 0, PPSOrderID integer NOT NULL DEFAULT 0);
+  ProjectID integer NOT NULL DEFAULT 0, ReferencePosID integer NOT NULL DEFAULT 0, MainPosID integer NOT NULL DEFAULT 0, PPSOrderID integer NOT NULL DEFAULT 0,
+  PPSOrderPosID integer NOT NULL DEFAULT 0, ProductionOrderPosStateID integer NOT NULL DEFAULT 0, CostCenter integer NOT NULL DEFAULT 0,
+  CostObjective integer NOT NULL DEFAULT 0, CountDeliveryDateChange integer NOT NULL DEFAULT 0, DeliveryDateConfirmationText varchar(255),
+  DeliveryRequestDate timestamp, PriceS numeric(19,4) NOT NULL DEFAULT 0, DiscountS numeric(19,4) NOT NULL DEFAULT 0,
+  InternalTurnover numeric(19,4) NOT NULL DEFAULT 0, ProductGroup varchar(100), PurchaseAccountID integer NOT NULL DEFAULT 0, WarehouseID integer NOT NULL DEFAULT 0,
+  StockPosID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVar (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   BaseQuantity numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosRef (OrderPosID integer, ReferenceID integer NOT NULL DEFAULT 0, ReferenceType integer NOT NULL DEFAULT 0);
@@ -2950,10 +3008,11 @@ CREATE TABLE IF NOT EXISTS tdPaymentConditionPrintTextsPO (ConditionID integer N
   PurchaseOrderType integer NOT NULL DEFAULT 0, CashDiscountPrintText text);
 CREATE TABLE IF NOT EXISTS tdPaymentConditionPrintTexts (ConditionID integer NOT NULL, LanguageID varchar(10) NOT NULL DEFAULT '',
   SalesOrderType integer NOT NULL DEFAULT 0, CashDiscountPrintText text);
+
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderApprovals (ApprovalID integer PRIMARY KEY, MinOrderSum numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderApprovalLevels (ApprovalID integer, LevelID integer, PRIMARY KEY (ApprovalID, LevelID));
 CREATE TABLE IF NOT EXISTS tsTempDispoProductPlanning (OrderPosID integer, ProductID integer, BaseQuantity numeric(19,4), UserName varchar(50));
-CREATE TABLE IF NOT EXISTS tdProductSuppliers (ProductID integer, SupplierID integer, Price numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0,
+CREATE TABLE IF NOT EXISTS tdProductSuppliers (ProductID integer, SupplierID integer, ProductPurchaseNumber varchar(100), Price numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductID, SupplierID));
 -- Purchase proposals
 CREATE TABLE IF NOT EXISTS tdPurchaseProposalBatches (BatchID integer PRIMARY KEY, BatchDesc varchar(100), BatchType integer NOT NULL DEFAULT 0,
@@ -3011,7 +3070,8 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderContracts (ContractID integer PRIMARY KEY
   CancelID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, NextCancelDate timestamp,
   ContractNumber varchar(50), ContractTypeName varchar(50), CustomerID integer NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0,
   PositionType integer NOT NULL DEFAULT 0, PreserveCustomer smallint NOT NULL DEFAULT 0, FactorCalcMode integer NOT NULL DEFAULT 0,
-  AddHeadText text, OrderReferenceText varchar(255));
+  AddHeadText text, OrderReferenceText varchar(255),
+  ContractDesc varchar(255), Representative integer, CancelDate timestamp, DocumentsReceived smallint NOT NULL DEFAULT 0, DocumentsSent smallint NOT NULL DEFAULT 0, MemoText text, ChangeDate timestamp, ChangeUser varchar(50), OrderDate timestamp);
 -- The contract run: a contract's order rows (order type, the term's interval: value, type, standard
 -- interval, split orders), its pauses, the batches of a run and each order's result.
 CREATE TABLE IF NOT EXISTS tdSalesOrderContractTerms (TermID integer PRIMARY KEY, TermDesc varchar(100), IntervallValue integer NOT NULL DEFAULT 0,
@@ -3030,6 +3090,7 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
   ('SalesContractsCorrectionWizard', 'dorrador.BusinessTasks.Sales.Contracts', 'dorrador.BusinessTasks.Sales.Contracts.CorrectionWizardProcess', 50),
   ('SalesContractsPriceChange', 'dorrador.BusinessTasks.Sales.Contracts', 'dorrador.BusinessTasks.Sales.Contracts.ServerProcessPriceChange', 50)
   ON CONFLICT DO NOTHING;
+
 
 -- ---------------------------------------------------------------------------------------------
 -- 144 BusinessTasks.Sales.Orders (with 151 stock sessions, 153 reservations, 104 CRM marketing,
@@ -3144,7 +3205,9 @@ CREATE OR REPLACE FUNCTION spwfGetNextNumberRangeNumber(sNumberRange varchar, lF
 $$;
 INSERT INTO tdOrderNumberRanges (NumberRange, NumberInitials, DelimiterChar) VALUES ('SalesOffer', 'AN', '-'), ('SalesOrder', 'AB', '-'),
   ('SalesDelivery', 'LS', '-'), ('SalesInvoice', 'RE', '-') ON CONFLICT DO NOTHING;
-CREATE TABLE IF NOT EXISTS tdSalesOrders (OrderID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdSalesOrders (OrderID integer PRIMARY KEY, TourID integer, SalesDistrictID integer, OrderTypeInitials varchar(10),
+  CustomerGroup varchar(50), ProspectID integer NOT NULL DEFAULT 0, CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0,
+  Country varchar(10), OrderSource integer NOT NULL DEFAULT 0, ValidTo timestamp);
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS OrderNumber varchar(50), ADD COLUMN IF NOT EXISTS OrderType integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CustomerNumber varchar(50), ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS Name1 varchar(255),
@@ -3208,8 +3271,14 @@ ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS GetsDiscount smallint NOT N
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosCommissions (CommissionID integer PRIMARY KEY, OrderID integer, OrderPosID integer, RepresentativeID integer NOT NULL DEFAULT 0,
   Representative integer NOT NULL DEFAULT 0,
   CommissionPercent numeric(19,4) NOT NULL DEFAULT 0, CommissionAmount numeric(19,4) NOT NULL DEFAULT 0, PaymentSum numeric(19,4) NOT NULL DEFAULT 0,
-  CustomerPaymentRate numeric(19,4) NOT NULL DEFAULT 0, PaymentBatchID integer NOT NULL DEFAULT 0);
+  CustomerPaymentRate numeric(19,4) NOT NULL DEFAULT 0, PaymentBatchID integer NOT NULL DEFAULT 0,
+  Representative integer NOT NULL DEFAULT 0, Commission numeric(19,4) NOT NULL DEFAULT 0, CommissionBase integer NOT NULL DEFAULT 0,
+  CommissionGroup varchar(50), CommissionRate numeric(19,4) NOT NULL DEFAULT 0, GroupScale numeric(19,4) NOT NULL DEFAULT 0,
+  IndividualValue numeric(19,4) NOT NULL DEFAULT 0,
+  GroupRate numeric(19,4) NOT NULL DEFAULT 0, IndividualRate numeric(19,4) NOT NULL DEFAULT 0, CommissionDueType integer NOT NULL DEFAULT 0,
+  PaymentCompleted smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosCombinations (OrderPosCombID integer PRIMARY KEY, OrderID integer, OrderPosID integer, ProductID integer,
+  StockPosID integer NOT NULL DEFAULT 0, ValuationPrice numeric(19,4) NOT NULL DEFAULT 0,
   BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantityS numeric(19,4) NOT NULL DEFAULT 0, CombinationsMark smallint NOT NULL DEFAULT 0,
   ConsumptionConversion numeric(19,6) NOT NULL DEFAULT 0, ConsumptionDecimals integer NOT NULL DEFAULT 0, ConsumptionUnit varchar(50),
   HasMainVariants smallint NOT NULL DEFAULT 0, PPSCreated smallint NOT NULL DEFAULT 0, ReservationPosID integer NOT NULL DEFAULT 0);
@@ -3239,9 +3308,10 @@ ALTER TABLE tdStatSalesDetail ADD COLUMN IF NOT EXISTS OrderID integer, ADD COLU
   ADD COLUMN IF NOT EXISTS Revenue numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdStatSalesOrderHistory (OrderID integer, OrderNumber varchar(50), OrderType integer, CustomerID integer, ProjectID integer,
   SalesDate timestamp, SalesPeriod integer, DivisionNr integer, OrderSum numeric(19,4) NOT NULL DEFAULT 0, TaxSum numeric(19,4) NOT NULL DEFAULT 0,
-  CurrencyUnit varchar(10));
+  CurrencyUnit varchar(10), InternalSum numeric(19,4) NOT NULL DEFAULT 0, ProjectNumber varchar(50));
 CREATE TABLE IF NOT EXISTS tdStatSalesOrderPosHistory (OrderID integer, OrderPosID integer, ProductID integer, PosDesc varchar(255),
-  Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), Price numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0);
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), Price numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0,
+  OrderPosCombID integer NOT NULL DEFAULT 0, InternalPrice numeric(19,4) NOT NULL DEFAULT 0, PriceUnit numeric(19,4) NOT NULL DEFAULT 1);
 CREATE TABLE IF NOT EXISTS tdOrderHistory (HistoryID integer PRIMARY KEY, OrderID integer, HistoryType integer NOT NULL DEFAULT 0,
   UserName varchar(50), HistoryDate timestamp);
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CreditLimit numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS GetsCommission smallint NOT NULL DEFAULT 0,
@@ -3386,7 +3456,7 @@ INSERT INTO tdPurchaseProposalOrders (BatchID, OrderID, CreationDate, UserName, 
 -- Employees (the save keeps the employee's resource time model), 099 MailTemplates (texts per
 -- language)
 -- ---------------------------------------------------------------------------------------------
-CREATE TABLE IF NOT EXISTS tdDevices (DeviceID integer PRIMARY KEY, SupplierID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdDevices (DeviceID integer PRIMARY KEY, SupplierID integer NOT NULL DEFAULT 0, DeviceNumber varchar(50));
 INSERT INTO tdDevices (DeviceID, SupplierID) VALUES (93401, 0), (93402, 9661) ON CONFLICT DO NOTHING;
 -- 034: a device (one serial number of a device dimension) and the parts built into it; a saved
 -- serial number of such a dimension creates its device, a saved sales order gives its devices
@@ -4281,17 +4351,19 @@ CREATE TABLE IF NOT EXISTS tdSalesContacts (ContactID integer PRIMARY KEY, Conta
 CREATE TABLE IF NOT EXISTS tdSalesContactTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(255), IsVisit integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSalesContactTopics (TopicID integer PRIMARY KEY, TopicDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdSalesContactResults (ResultID integer PRIMARY KEY, ResultDesc varchar(255));
-CREATE TABLE IF NOT EXISTS tdVisits (VisitID integer PRIMARY KEY, SalesContactID integer);
+CREATE TABLE IF NOT EXISTS tdVisits (VisitID integer PRIMARY KEY, SalesContactID integer, IsPlanned smallint NOT NULL DEFAULT 0, NextVisitDate timestamp);
 INSERT INTO tdSalesContactTypes (TypeID, TypeDesc, IsVisit) VALUES (9791, 'Besuch', -1) ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesContactResults (ResultID, ResultDesc) VALUES (9791, 'Auftrag') ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesContacts (ContactID, ContactDate, ContactDesc, ContactType, ContactResult) VALUES
   (9791, '2026-03-03', 'Besuch Vorwoche', 9791, 9791), (9792, '2026-03-17', 'Besuch geplant', 9791, 9791),
   (9793, '2026-03-12', 'Besuch diese Woche', 9791, 9791) ON CONFLICT DO NOTHING;
 INSERT INTO tdVisits (VisitID, SalesContactID) VALUES (9791, 9791), (9792, 9792), (9793, 9793) ON CONFLICT DO NOTHING;
-CREATE TABLE IF NOT EXISTS tdSupportCases (CaseID integer PRIMARY KEY, CaseNumber varchar(50), CaseDesc varchar(255), AddressID integer, CaseState integer);
+CREATE TABLE IF NOT EXISTS tdSupportCases (CaseID integer PRIMARY KEY, CaseNumber varchar(50), CaseDesc varchar(255), AddressID integer, CaseState integer,
+  ContactID integer, ProductID integer, SupplierID integer, DeviceID integer, CasePriority integer, Category1 integer, Category2 integer, Category3 integer,
+  SupportQuestion text, SupportReply text, ExpectedCost numeric(19,4) NOT NULL DEFAULT 0, DueDate timestamp, CompletedDate timestamp, HandlingUser varchar(50), CreationDate timestamp, ChangeDate timestamp, ChangeUser varchar(50));
 CREATE TABLE IF NOT EXISTS tdHiringTimes (EntryID integer PRIMARY KEY, EntityID integer, RecordID integer, WorkingDate timestamp,
   TimeTypeID integer, ActivityID integer, StartTime timestamp, EndTime timestamp, Amount numeric(18,4), EntryDesc varchar(255),
-  ResourceID integer, IsCalculated integer, Memo text);
+  ResourceID integer, IsCalculated integer, Memo text, IsDayToday smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdHiringTimeTypes (TimeTypeID integer PRIMARY KEY, TimeTypeDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdProjectActivities (ProjectActivityID integer PRIMARY KEY, ProjectActivityDesc varchar(255));
 ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS ResourceDesc varchar(255);
@@ -4470,9 +4542,11 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
 -- tdPrintFormMembers of a member type) and the cells of each section (tdPrintFormsMemberContent);
 -- form 6601 prints sales order 6601.
 CREATE TABLE IF NOT EXISTS tdPrintForms (FormID integer PRIMARY KEY, FormDesc varchar(255), PageSize varchar(100), Margins varchar(100),
+  DivisionNr integer, InActive smallint NOT NULL DEFAULT 0,
   Params text, PageDisplayParams varchar(50), EmbedFontsInPDF smallint NOT NULL DEFAULT 0, PDFBackGroundDoc integer NOT NULL DEFAULT 0,
   PDFAppendDoc integer NOT NULL DEFAULT 0, PDFBackGroundDocFirstPage integer NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdPrintFormMembers (MemberID integer PRIMARY KEY, MemberTypeID integer NOT NULL DEFAULT 0, MemberDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdPrintFormMembers (MemberID integer PRIMARY KEY, MemberTypeID integer NOT NULL DEFAULT 0, MemberDesc varchar(255),
+  CreationDate timestamp, UserInitials varchar(50));
 CREATE TABLE IF NOT EXISTS tdPrintFormsSettings (FormID integer, MemberID integer, Sequence integer NOT NULL DEFAULT 0, PageDisplayParams varchar(50));
 INSERT INTO tdPrintForms (FormID, FormDesc, PageSize, Margins, Params) VALUES (6601, 'Auftragsbestätigung', 'A4;21;29,7', '2;1,5;1;1;cm', '')
   ON CONFLICT DO NOTHING;
@@ -4838,7 +4912,7 @@ ALTER TABLE tdSalesOpportunities ADD COLUMN IF NOT EXISTS OrderSum numeric(19,4)
   ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS OpportunityDate timestamp, ADD COLUMN IF NOT EXISTS DivisionNr integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS OrderSumInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddressID integer, ADD COLUMN IF NOT EXISTS RepresentativeID integer,
   ADD COLUMN IF NOT EXISTS CustomerID integer, ADD COLUMN IF NOT EXISTS SalesContactID integer NOT NULL DEFAULT 0;
-CREATE TABLE IF NOT EXISTS tdSalesOpportunityRatings (RatingID integer PRIMARY KEY, RatingDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdSalesOpportunityRatings (RatingID integer PRIMARY KEY, RatingDesc varchar(100), RatingValue numeric(19,4) NOT NULL DEFAULT 0);
 INSERT INTO tdSalesOpportunityRatings (RatingID, RatingDesc) VALUES (1, 'Warm') ON CONFLICT DO NOTHING;
 -- 104's serial mail (tsServerProcesses 'SendSerieMail') to a static target group: the group, its
 -- manually added addresses, the activity with its mail and the recipients it records.
@@ -5163,3 +5237,362 @@ INSERT INTO tdProductCatalogs (CatalogID, CatalogTree) VALUES (948, '0948.') ON 
 INSERT INTO tdProductCatalogProducts (CatalogID, ProductID) VALUES (948, 9481) ON CONFLICT DO NOTHING;
 INSERT INTO tdProductProducts (MainProductID, SubProductID, RelationType) SELECT 9481, 9471, 1
   WHERE NOT EXISTS (SELECT 1 FROM tdProductProducts WHERE MainProductID=9481 AND SubProductID=9471);
+
+-- ---------------------------------------------------------------------------------------------
+-- 130 BusinessTasks.Reporting.PurchaseStat, 136 Reporting.SalesStat, 039 ChiefInfo: the purchase
+-- statistics details (one row a booked purchase position), the totals per product, product
+-- group, supplier, supplier group and period (sales: per product, product group, representative
+-- and representative group beside 016's customer and customer-group totals), the budgets the
+-- reports compare with, and the views per division and per position variant.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdStatPurchaseProducts (ProductID integer, PurchasePeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatPurchaseProductGroups (ProductGroup varchar(100), PurchasePeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatPurchaseSuppliers (SupplierID integer, PurchasePeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0);
+CREATE OR REPLACE VIEW vwStatPurchaseDivisions AS SELECT DivisionNr, PurchasePeriod, SUM(Quantity) AS Quantity, SUM(Turnover) AS Turnover
+  FROM tdStatPurchaseDetail GROUP BY DivisionNr, PurchasePeriod;
+CREATE TABLE IF NOT EXISTS tdBudgetPurchaseProductGroups (ProductGroup varchar(100), DivisionNr integer NOT NULL DEFAULT 1, PurchasePeriod integer,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetPurchaseSuppliers (SupplierID integer, DivisionNr integer NOT NULL DEFAULT 1, PurchasePeriod integer,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetPurchaseSupplierGroups (SupplierGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, PurchasePeriod integer,
+  QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatSalesProducts (ProductID integer, SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  CombinationsMark smallint NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0,
+  Revenue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatSalesProductGroups (ProductGroup varchar(100), SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  CombinationsMark smallint NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0,
+  Revenue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatSalesRepresentatives (RepresentativeID integer, SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  CombinationsMark smallint NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0,
+  Revenue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdStatSalesRepresentativeGroups (RepresentativeGroup varchar(50), SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
+  CombinationsMark smallint NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Turnover numeric(19,4) NOT NULL DEFAULT 0,
+  Revenue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE OR REPLACE VIEW vwStatSalesDivisions AS SELECT DivisionNr, SalesPeriod, CombinationsMark, SUM(Quantity) AS Quantity,
+  SUM(Turnover) AS Turnover, SUM(Revenue) AS Revenue FROM tdStatSalesDetail GROUP BY DivisionNr, SalesPeriod, CombinationsMark;
+-- A position with variants counts per variant (its share of the position's quantity), one without as itself (MainVariantID 0).
+CREATE OR REPLACE VIEW vwStatSalesVariants AS SELECT d.SalesPeriod, d.DivisionNr, d.CombinationsMark, d.CustomerID, d.CustomerGroup,
+  d.ProductGroup, d.OrderPosID, d.OrderPosCombID, d.ProductID AS PosProductID, CASE WHEN pv.MainVariantID <> 0 THEN pv.MainVariantID ELSE COALESCE(v.VariantID, 0) END AS MainVariantID, pv.VariantDesc,
+  COALESCE(v.Quantity, d.Quantity) AS Quantity,
+  CASE WHEN v.VariantID IS NULL OR d.Quantity = 0 THEN d.Turnover ELSE d.Turnover * v.Quantity / d.Quantity END AS Turnover,
+  CASE WHEN v.VariantID IS NULL OR d.Quantity = 0 THEN d.Revenue ELSE d.Revenue * v.Quantity / d.Quantity END AS Revenue
+  FROM tdStatSalesDetail d LEFT JOIN tdSalesOrderPosVariants v ON v.OrderPosID = d.OrderPosID LEFT JOIN tdProductVariants pv ON pv.VariantID = v.VariantID;
+CREATE TABLE IF NOT EXISTS tdBudgetSalesProductGroups (ProductGroup varchar(100), DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+  TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetSalesCustomerGroups (CustomerGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+  TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetSalesRepresentatives (RepresentativeID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+  TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBudgetSalesRepresentativeGroups (RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+  TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+-- 016 ReorgStat's purchase run: the purchase totals rebuilt from the details from a start period.
+CREATE OR REPLACE FUNCTION spwfStatPurchaseReorg(lStartPeriod integer) RETURNS void LANGUAGE sql AS $$
+  DELETE FROM tdStatPurchaseProducts WHERE PurchasePeriod >= lStartPeriod;
+  DELETE FROM tdStatPurchaseProductGroups WHERE PurchasePeriod >= lStartPeriod;
+  DELETE FROM tdStatPurchaseSuppliers WHERE PurchasePeriod >= lStartPeriod;
+  DELETE FROM tdStatPurchaseSupplierGroups WHERE PurchasePeriod >= lStartPeriod;
+  INSERT INTO tdStatPurchaseProducts (ProductID, PurchasePeriod, DivisionNr, Quantity, Turnover) SELECT ProductID, PurchasePeriod, DivisionNr,
+    SUM(Quantity), SUM(Turnover) FROM tdStatPurchaseDetail WHERE PurchasePeriod >= lStartPeriod GROUP BY ProductID, PurchasePeriod, DivisionNr;
+  INSERT INTO tdStatPurchaseProductGroups (ProductGroup, PurchasePeriod, DivisionNr, Quantity, Turnover) SELECT ProductGroup, PurchasePeriod, DivisionNr,
+    SUM(Quantity), SUM(Turnover) FROM tdStatPurchaseDetail WHERE PurchasePeriod >= lStartPeriod GROUP BY ProductGroup, PurchasePeriod, DivisionNr;
+  INSERT INTO tdStatPurchaseSuppliers (SupplierID, PurchasePeriod, DivisionNr, Quantity, Turnover) SELECT SupplierID, PurchasePeriod, DivisionNr,
+    SUM(Quantity), SUM(Turnover) FROM tdStatPurchaseDetail WHERE PurchasePeriod >= lStartPeriod GROUP BY SupplierID, PurchasePeriod, DivisionNr;
+  INSERT INTO tdStatPurchaseSupplierGroups (SupplierGroup, PurchasePeriod, DivisionNr, Quantity, Turnover) SELECT SupplierGroup, PurchasePeriod, DivisionNr,
+    SUM(Quantity), SUM(Turnover) FROM tdStatPurchaseDetail WHERE PurchasePeriod >= lStartPeriod GROUP BY SupplierGroup, PurchasePeriod, DivisionNr;
+$$;
+-- Report data of the year 2019 (issue 26's tests): products 2600011/2600012 of group G26, bought from
+-- suppliers 2600001/2600002 (group L26) and sold to customers 12211/12212; the first sales
+-- position was delivered in two colour variants.
+INSERT INTO tdPeriods (Period, PeriodDesc) SELECT 2019000 + m, 'Periode ' || m FROM generate_series(1, 12) m ON CONFLICT DO NOTHING;
+INSERT INTO tdProductGroups (ProductGroupName, ProductGroupTree, ProductGroupDesc) VALUES ('G26', '26', 'Gruppe 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdSupplierGroups (SupplierGroupName, SupplierGroupTree, SupplierGroupDesc) VALUES ('L26', '26', 'Lieferanten 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, Name1, ProductGroup, BaseUnit) VALUES (2600011, 'P-26011', 'Kabel', 'Kabel', 'G26', 'Stk'),
+  (2600012, 'P-26012', 'Stecker', 'Stecker', 'G26', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, Matchcode, Name1) VALUES (2600001, 'Lief A', 'Lieferant A'), (2600002, 'Lief B', 'Lieferant B') ON CONFLICT DO NOTHING;
+INSERT INTO tdSuppliers (SupplierID, SupplierNumber, AddressID, SupplierGroup) VALUES (2600001, '26001', 2600001, 'L26'),
+  (2600002, '26002', 2600002, 'L26') ON CONFLICT DO NOTHING;
+INSERT INTO tdStatPurchaseDetail (StatID, OrderPosID, PurchaseDate, PurchasePeriod, SupplierID, ProductID, SupplierGroup, ProductGroup, Quantity, Turnover) VALUES
+  (2600001, 2600201, '2019-01-10', 2019001, 2600001, 2600011, 'L26', 'G26', 2, 20), (2600002, 2600202, '2019-01-10', 2019001, 2600002, 2600011, 'L26', 'G26', 3, 36),
+  (2600003, 2600203, '2019-02-05', 2019002, 2600001, 2600012, 'L26', 'G26', 1, 50) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductVariants (VariantID, ProductID, VariantDesc) VALUES (2600021, 2600011, 'rot'), (2600022, 2600011, 'blau') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderPosVariants (OrderPosID, VariantID, Quantity) SELECT 2600101, v, q FROM (VALUES (2600021, 3), (2600022, 1)) x(v, q)
+  WHERE NOT EXISTS (SELECT 1 FROM tdSalesOrderPosVariants WHERE OrderPosID = 2600101);
+INSERT INTO tdStatSalesDetail (StatID, OrderPosID, SalesDate, SalesPeriod, CustomerID, ProductID, CustomerGroup, ProductGroup, Quantity, Turnover, Revenue) VALUES
+  (2600001, 2600101, '2019-01-15', 2019001, 12211, 2600011, 'Fachhandel', 'G26', 4, 40, 10),
+  (2600002, 2600102, '2019-02-20', 2019002, 12212, 2600012, 'Industrie', 'G26', 1, 100, 30) ON CONFLICT DO NOTHING;
+INSERT INTO tdStatSalesProducts (ProductID, SalesPeriod, Quantity, Turnover, Revenue) SELECT p, s, q, t, r
+  FROM (VALUES (2600011, 2019001, 4, 40, 10), (2600012, 2019002, 1, 100, 30)) x(p, s, q, t, r) WHERE NOT EXISTS (SELECT 1 FROM tdStatSalesProducts WHERE ProductID = 2600011);
+INSERT INTO tdStatSalesCustomerGroups (CustomerGroup, SalesPeriod, Quantity, Turnover, Revenue) SELECT g, s, q, t, r
+  FROM (VALUES ('Fachhandel', 2019001, 4, 40, 10), ('Industrie', 2019002, 1, 100, 30)) x(g, s, q, t, r) WHERE NOT EXISTS (SELECT 1 FROM tdStatSalesCustomerGroups WHERE SalesPeriod = 2019001);
+
+-- ---------------------------------------------------------------------------------------------
+-- 125 BusinessTasks.Reporting.CRMSalesLists, 124 CRMMainLists: sales districts and tours of the
+-- customers, visit groups with their intervals, loss reasons and sales phases of opportunities,
+-- CRM sales projects, representative groups, the states of a lead's transfer to a partner
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdSalesDistricts (SalesDistrictID integer PRIMARY KEY, SalesDistrictDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdTours (TourID integer PRIMARY KEY, TourDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdVisitsInterval (VisitIntervalID integer PRIMARY KEY, IntervalDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdVisitGroups (VisitGroupID integer PRIMARY KEY, VisitGroupDesc varchar(100), VisitIntervalID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdLossReasons (LossReasonName varchar(50) PRIMARY KEY, LossReasonDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSalesOpportunitySalesPhases (PhaseID integer PRIMARY KEY, PhaseDesc varchar(100), PhaseValue numeric(19,4) NOT NULL DEFAULT 0,
+  PhaseRatingValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCRMSalesProjects (ProjectID integer PRIMARY KEY, ProjectNumber varchar(50), ProjectDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdRepresentativeGroups (RepresentativeGroupName varchar(50) PRIMARY KEY, RepresentativeGroupTree varchar(255),
+  RepresentativeGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdLeadTransferStates (StateID integer PRIMARY KEY, StateDesc varchar(100));
+-- 122/125/135: projects (of a customer, in a group and a state) and the products booked on them.
+CREATE TABLE IF NOT EXISTS tdProjects (ProjectID integer PRIMARY KEY, ProjectNumber varchar(50), Matchcode varchar(100), CustomerID integer,
+  DivisionNr integer NOT NULL DEFAULT 1, ProjectGroup varchar(50), ProjectState varchar(50), ProjectManager varchar(50), StartDate timestamp,
+  EndDate timestamp, IsCompleted smallint NOT NULL DEFAULT 0, InActive smallint NOT NULL DEFAULT 0, Memo text, MemoText text);
+CREATE TABLE IF NOT EXISTS tdProjectGroups (ProjectGroupName varchar(50) PRIMARY KEY, ProjectGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdProjectStates (ProjectStateName varchar(50) PRIMARY KEY, ProjectStateDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdProjectOrderPos (ProjectID integer, OrderID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0);
+-- Issue 26's CRM list data: customers 2600031/2600032 in sales district and tour 2601, the first
+-- in visit group 2601 (every 14 days); two opportunities lost for price, one for delivery time.
+INSERT INTO tdSalesDistricts VALUES (2601, 'Bezirk Nord') ON CONFLICT DO NOTHING;
+INSERT INTO tdTours VALUES (2601, 'Tour Nord') ON CONFLICT DO NOTHING;
+INSERT INTO tdVisitsInterval VALUES (2601, '14 Tage') ON CONFLICT DO NOTHING;
+INSERT INTO tdVisitGroups VALUES (2601, 'Besuchsgruppe 26', 2601) ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, Name1, City, VisitGroupID) VALUES (2600031, 'A-26031', 'Nordkunde', 'Nordkunde GmbH', 'Kiel', 2601),
+  (2600032, 'A-26032', 'Nordhandel', 'Nordhandel KG', 'Husum', NULL) ON CONFLICT DO NOTHING;
+INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID, SalesDistrictID, TourID) VALUES (2600031, 'K-26031', 2600031, 2601, 2601),
+  (2600032, 'K-26032', 2600032, 2601, 2601) ON CONFLICT DO NOTHING;
+INSERT INTO tdLossReasons VALUES ('PREIS26', 'Preis zu hoch'), ('ZEIT26', 'Lieferzeit') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOpportunities (OpportunityID, OpportunityDesc, AddressID, DivisionNr, Completed, LossReason) VALUES
+  (2600041, 'Anfrage 1', 2600031, 1, -1, 'PREIS26'), (2600042, 'Anfrage 2', 2600031, 1, -1, 'PREIS26'), (2600043, 'Anfrage 3', 2600032, 1, -1, 'ZEIT26')
+  ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 129 BusinessTasks.Reporting.PurchaseOrders: the main positions and taxes of a purchase order,
+-- the order states, the price-request journal, external production orders with their positions
+-- and stock sessions
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderMainPos (MainPositionID integer PRIMARY KEY, InitialOrderID integer, State integer NOT NULL DEFAULT 0,
+  State1 integer NOT NULL DEFAULT 0, State2 integer NOT NULL DEFAULT 0, State3 integer NOT NULL DEFAULT 0, Completed smallint NOT NULL DEFAULT 0,
+  Completed1 smallint NOT NULL DEFAULT 0, Completed2 smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderTaxes (OrderID integer, TaxKey varchar(20), TaxRate numeric(19,4) NOT NULL DEFAULT 0,
+  TaxBase numeric(19,4) NOT NULL DEFAULT 0, TaxValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPriceRequestJournal (RequestID integer PRIMARY KEY, OrderID integer);
+CREATE TABLE IF NOT EXISTS tdExternalProductionOrderSessions (OrderID integer, StockSessionID integer);
+CREATE TABLE IF NOT EXISTS tdPPSOrderDeleteJournal (PPSOrderID integer PRIMARY KEY, PPSOrderNumber varchar(50), MainPPSOrderID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSOrderDeleteJournalPos (PPSOrderID integer, PPSOrderPosID integer);
+-- Issue 26's purchase orders in 2019: an order (type 2601, output state 1) to supplier 26001 with
+-- two positions, an invoice (type 2602, output state 4) from supplier 26002 with its tax row.
+INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput, Fincancials) VALUES (2601, 'Bestellung 26', 1, 0), (2602, 'Rechnung 26', 4, -1)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Matchcode, CurrUnit, DivisionNr, BookingDate, BookingPeriod,
+  OrderSum, TaxSum, OrderSumGross, OrderState) VALUES (2600051, 'B-26051', 2601, 2600001, '26001', 'Lief A', 'EUR', 1, '2019-01-10', 2019001, 70, 13.3, 83.3, 1),
+  (2600052, 'R-26052', 2602, 2600002, '26002', 'Lief B', 'EUR', 1, '2019-01-11', 2019001, 36, 6.84, 42.84, 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseOrderPos (OrderPosID, OrderID, PosIndex, ProductID, ProductNumber, Name1, Quantity, BaseQuantity, Unit, Price, PosTotal, InternalTurnover) VALUES
+  (2600201, 2600051, 1, 2600011, 'P-26011', 'Kabel', 2, 2, 'Stk', 10, 20, 20), (2600203, 2600051, 2, 2600012, 'P-26012', 'Stecker', 1, 1, 'Stk', 50, 50, 50),
+  (2600202, 2600052, 1, 2600011, 'P-26011', 'Kabel', 3, 3, 'Stk', 12, 36, 36) ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseOrderTaxes (OrderID, TaxKey, TaxRate, TaxBase, TaxValue) SELECT 2600052, '1', 19, 36, 6.84
+  WHERE NOT EXISTS (SELECT 1 FROM tdPurchaseOrderTaxes WHERE OrderID = 2600052);
+
+-- ---------------------------------------------------------------------------------------------
+-- 122 BusinessTasks.Reporting.BaseLists (and 108's optional entity fields): product sets and
+-- their parts, customers' product variants, document catalogs, EU VAT number checks with their
+-- error codes, business partners' tax kinds, industry sectors, product relation usages
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tsEntityOptionalFields (EntityName varchar(50), FieldName varchar(255), FieldDesc varchar(100),
+  DefaultWidth integer NOT NULL DEFAULT 0, PosIndex integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdProductCustomerVariants (CustomerID integer, VariantID integer, CustomerVariantDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdDocumentCatalogs (CatalogID integer PRIMARY KEY, CatalogDesc varchar(255), CatalogTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdDocumentCatalogDocuments (CatalogID integer, DocumentID integer);
+CREATE TABLE IF NOT EXISTS tdEUVATCheck (CustomerID integer, SupplierID integer, EUVATNumber varchar(50), TaxEUCountry varchar(10), EUVATErrorCode integer,
+  EUVATCheckDate timestamp, EUVATValidFrom timestamp, EUVATValidTill timestamp, EUVATResultName varchar(10));
+CREATE TABLE IF NOT EXISTS tdEUVATErrorCode (CodeID integer PRIMARY KEY, Description varchar(255));
+CREATE TABLE IF NOT EXISTS tdTaxBusinessPartners (TaxID integer PRIMARY KEY, TaxDesc varchar(100), SalesTax smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdIndustrySectorGroups (IndustryGroupName varchar(50) PRIMARY KEY, IndustryGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdIndustrySectors (SectorID integer PRIMARY KEY, SectorName varchar(100), GroupName varchar(50));
+CREATE TABLE IF NOT EXISTS tdProductUsages (ProductUsageID integer PRIMARY KEY, ProductUsageDesc varchar(100));
+
+-- ---------------------------------------------------------------------------------------------
+-- 118 BusinessTasks.PrintServices: which forms print for a document (gsGetFormsToPrint): per
+-- entity, order type and print type, limited to customers, a customer group, a print group, a
+-- division, a user or a collection type. Issue 26's sales order 2600061 (order type 2601) of
+-- customer group Fachhandel prints form 6601; form 2600081 is for the group Industrie.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdPrintVariantsConfig (JobID integer PRIMARY KEY, EntityName varchar(50), OrderTypeID integer NOT NULL DEFAULT 0,
+  PrintType varchar(20), FormID integer NOT NULL DEFAULT 0, SmartReportID integer NOT NULL DEFAULT 0, PrintInfoText varchar(255),
+  IsNegativ smallint NOT NULL DEFAULT 0, IsOptional smallint NOT NULL DEFAULT 0, UserInitials varchar(50), DivisionID integer, CustomerGroup varchar(50),
+  PrintGroupID integer NOT NULL DEFAULT 0, CustomerFrom integer, CustomerTo integer, CollectionType varchar(50));
+INSERT INTO tdPrintForms (FormID, FormDesc) VALUES (2600081, 'Auftrag Industrie') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, CustomerNumber, CustomerGroup, DivisionNr, CurrUnit) VALUES
+  (2600061, '2600061', 2601, 12211, 'K-12211', 'Fachhandel', 1, 'EUR') ON CONFLICT DO NOTHING;
+INSERT INTO tdPrintVariantsConfig (JobID, EntityName, OrderTypeID, PrintType, FormID, CustomerGroup) VALUES
+  (2600071, 'SalesOrders', 2601, 'Direct', 6601, 'Fachhandel'), (2600072, 'SalesOrders', 2601, 'Direct', 2600081, 'Industrie') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- Issue 26: the reporting page rows of the reports nothing named yet: 041's HRM lists, 045's
+-- coupon lists (built into the sales-order assembly), 119's purchase blanket orders, 114's
+-- order-mailing log, 129's completed purchase orders
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('Contracts', 'dorrador.BusinessTasks.Reporting.HRM', 'Contracts', 'dorrador.BusinessTasks.Reporting.HRM.Contracts'),
+  ('EmployeeBaseDataSheet', 'dorrador.BusinessTasks.Reporting.HRM', 'EmployeeBaseDataSheet', 'dorrador.BusinessTasks.Reporting.HRM.EmployeeBaseDataSheet'),
+  ('EmployeeBatchNumbers', 'dorrador.BusinessTasks.Reporting.HRM', 'EmployeeBatchNumbers', 'dorrador.BusinessTasks.Reporting.HRM.EmployeeBatchNumbers'),
+  ('EmployeeCheck', 'dorrador.BusinessTasks.Reporting.HRM', 'EmployeeCheck', 'dorrador.BusinessTasks.Reporting.HRM.EmployeeCheck'),
+  ('EmployeeObligationFields', 'dorrador.BusinessTasks.Reporting.HRM', 'EmployeeObligationFields', 'dorrador.BusinessTasks.Reporting.HRM.EmployeeObligationFields'),
+  ('EmployeeStates', 'dorrador.BusinessTasks.Reporting.HRM', 'EmployeeStates', 'dorrador.BusinessTasks.Reporting.HRM.EmployeeStates'),
+  ('Employees', 'dorrador.BusinessTasks.Reporting.HRM', 'Employees', 'dorrador.BusinessTasks.Reporting.HRM.Employees'),
+  ('HiringTimes', 'dorrador.BusinessTasks.Reporting.HRM', 'HiringTimes', 'dorrador.BusinessTasks.Reporting.HRM.HiringTimes'),
+  ('HiringTimesTimeModel', 'dorrador.BusinessTasks.Reporting.HRM', 'HiringTimesTimeModel', 'dorrador.BusinessTasks.Reporting.HRM.HiringTimesTimeModel'),
+  ('PersonalCalculationResults', 'dorrador.BusinessTasks.Reporting.HRM', 'PersonalCalculationResults', 'dorrador.BusinessTasks.Reporting.HRM.PersonalCalculationResults'),
+  ('CouponList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponList'),
+  ('CouponAddressList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponAddressList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponAddressList'),
+  ('CouponUsedList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponUsedList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponUsedList'),
+  ('CouponSalesOrderList', 'dorrador.BusinessTasks.Sales.Orders', 'RptCouponSalesOrderList', 'dorrador.BusinessTasks.Sales.Coupons.RptCouponSalesOrderList'),
+  ('PurchaseBlanketOrder', 'dorrador.BusinessTasks.Purchase.BlanketOrders', 'RptBlanketOrder', 'dorrador.BusinessTasks.Purchase.BlanketOrders.RptBlanketOrder'),
+  ('PurchaseOpenBlanketOrders', 'dorrador.BusinessTasks.Purchase.BlanketOrders', 'RptOpenBlanketOrders', 'dorrador.BusinessTasks.Purchase.BlanketOrders.RptOpenBlanketOrders'),
+  ('OrderMailingLog', 'dorrador.BusinessTasks.PrintServices.OrderMailing', 'OrderMailingLog', 'dorrador.BusinessTasks.PrintServices.OrderMailing.OrderMailingLog'),
+  ('PurchaseOrdersCompleted', 'dorrador.BusinessTasks.Reporting.PurchaseOrders', 'PurchaseOrdersCompleted', 'dorrador.BusinessTasks.Reporting.PurchaseOrders.PurchaseOrdersCompleted')
+ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 043 BusinessTasks.Reporting.ManufacturingBaseLists: the server process that collects, per
+-- user, the bills of material a part goes into (directly or through other bills), which the
+-- report FinalProductUsage lists. Issue 26's cable 2600011 is in the bill of harness 2600093,
+-- which is in the bill of device 2600094.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tsTempComponentProductUsage (UserInitials varchar(50), ComponentID integer, IsDirectIn smallint NOT NULL DEFAULT 0);
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES ('FinalProductUsage',
+  'dorrador.BusinessTasks.Reporting.ManufacturingBaseLists', 'dorrador.BusinessTasks.Reporting.ManufacturingBaseLists.ProcessFinalProductUsage', 20)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsResourceList) VALUES (2601, 'Baugruppe 26', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, ProductType, BaseUnit) VALUES (2600093, 'P-26093', 'Kabelbaum', 2601, 'Stk'),
+  (2600094, 'P-26094', 'Gerät', 2601, 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponents (ComponentID, ComponentNumber, ProductID, VariantID, DescriptionText) VALUES (2600093, 'S-26093', 2600093, 0, 'Stückliste Kabelbaum'),
+  (2600094, 'S-26094', 2600094, 0, 'Stückliste Gerät') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponentPos (ComponentPosID, ComponentID, PosIndex, ComponentPosTypeID, ReferenceKeyID, ReferenceKeyVariantID, Quantity) VALUES
+  (2600093, 2600093, 1, 1, 2600011, 0, 3), (2600094, 2600094, 1, 1, 2600093, 0, 1) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 066 FrontendApp.Print, 139 Reporting.WebPortal: the handlers joined by their system events: the
+-- smart reports an entity's menus offer (EntityMethod/BuildMenuCombo), the custom and smart
+-- reports under the workplace tree's report node (Workplace_Permissions/MainTree), the timer that
+-- fills the web-portal log's country codes. Issue 26's smart report 2600101 is in the context
+-- menu of the sales orders and in the report menu; its group 2601 is empty.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdSmartReportAppCalls (ReportID integer, EntityName varchar(50), ShowInContextMenu smallint NOT NULL DEFAULT 0,
+  ShowInDataMenu smallint NOT NULL DEFAULT 0, ShowInInfoMenu smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCustomReportGroups (CustomReportGroupID integer PRIMARY KEY, CustomReportGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdCustomReports (ReportID integer PRIMARY KEY, ReportDesc varchar(255), CustomReportGroup integer NOT NULL DEFAULT 0,
+  CreateMenu smallint NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('EntityMethod', 'BuildMenuCombo', 2, 26, 4, 'dorrador.FrontendApp.Print', 'dorrador.FrontendApp.Print.EntityMethodEvent'),
+  ('Workplace_Permissions', 'MainTree', 2, 26, 4, 'dorrador.FrontendApp.Print', 'dorrador.FrontendApp.Print.MenuTree'),
+  ('TimerService', 'Timer', 1, 26, 4, 'dorrador.BusinessTasks.Reporting.WebPortal', 'dorrador.BusinessTasks.Reporting.WebPortal.TimerFillCountryCode')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, ReportName, ShowInMenu) VALUES (2600101, 'Auftragsliste 26', 210, 297, 'OrderList26', -1)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportAppCalls (ReportID, EntityName, ShowInContextMenu) SELECT 2600101, 'SalesOrders', -1
+  WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportAppCalls WHERE ReportID = 2600101);
+INSERT INTO tdCustomReportGroups VALUES (2601, 'Leere Gruppe 26') ON CONFLICT DO NOTHING;
+-- Issue 26's production order 2600111 of component 9381: a text position (type 4) besides its
+-- material position.
+INSERT INTO tdComponentPosTypes (ComponentPosTypeID, DescriptionText) VALUES (4, 'Text') ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (2600111, 'PA-26111', 9381, 'Stk', 'Stk')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,
+  ComponentPosUnit, ComponentBaseQuantity, DescriptionText) VALUES (2600111, 2600111, 1, 938101, 2, 9382, 6, 'Stk', 3, NULL),
+  (2600112, 2600111, 2, 0, 4, 0, 0, NULL, 0, 'Vorsichtig montieren') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 126 BusinessTasks.Reporting.CRMSupportLists: the support cases' states, priorities, categories
+-- (three category types) and comments
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdSupportCaseStates (CaseStateID integer PRIMARY KEY, CaseStateDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdSupportCasePriorities (PriorityID integer PRIMARY KEY, PriorityDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdSupportCategories (CategoryID integer, CategoryType integer NOT NULL DEFAULT 1, CategoryDesc varchar(100));
+-- The users a support case can be handled by: the database's users.
+CREATE OR REPLACE VIEW vwSupportDatabaseUsers AS SELECT UserInitials, UserName AS UserDesc FROM tsDatabaseUsers;
+CREATE TABLE IF NOT EXISTS tdSupportCaseComments (CommentID integer PRIMARY KEY, CaseID integer, AddressID integer, ContactID integer, CommentText text,
+  CreationDate timestamp, ChangeDate timestamp);
+-- Issue 26's support cases: two of address 2600031 about cable 2600011 from supplier 2600001, the
+-- first open and urgent, the second closed.
+INSERT INTO tdSupportCaseStates VALUES (2601, 'Offen 26'), (2602, 'Erledigt 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdSupportCasePriorities VALUES (2601, 'Dringend 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdSupportCases (CaseID, CaseNumber, CaseDesc, AddressID, CaseState, ProductID, SupplierID, CasePriority, HandlingUser, CreationDate) VALUES
+  (2600121, 'SC-26121', 'Kabel defekt', 2600031, 2601, 2600011, 2600001, 2601, 'ADM', '2019-03-01'),
+  (2600122, 'SC-26122', 'Kabel zu kurz', 2600031, 2602, 2600011, 2600001, 0, NULL, '2019-03-02') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 128 BusinessTasks.Reporting.PurchaseHistory: the purchase order history (one row an order, one
+-- a position), as 135 reads the sales history
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdStatPurchaseOrderHistory (OrderID integer, OrderNumber varchar(50), OrderType integer, SupplierID integer, ProjectID integer,
+  ProjectNumber varchar(50), PurchaseDate timestamp, PurchasePeriod integer, DivisionNr integer, PriceType integer NOT NULL DEFAULT 0,
+  OrderSum numeric(19,4) NOT NULL DEFAULT 0, TaxSum numeric(19,4) NOT NULL DEFAULT 0, InternalSum numeric(19,4) NOT NULL DEFAULT 0, CurrencyUnit varchar(10));
+CREATE TABLE IF NOT EXISTS tdStatPurchaseOrderPosHistory (OrderID integer, OrderPosID integer, ProductID integer, PosDesc varchar(255),
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), Price numeric(19,4) NOT NULL DEFAULT 0, PriceUnit numeric(19,4) NOT NULL DEFAULT 1,
+  Discount numeric(19,4) NOT NULL DEFAULT 0, InternalPrice numeric(19,4) NOT NULL DEFAULT 0);
+-- A purchase order's delivery address (SA...: shipping address).
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderAddresses (OrderID integer PRIMARY KEY, SAPostalCode varchar(20), SACity varchar(100), SACountry varchar(10));
+-- Issue 26's purchase history: supplier 2600001's order 2600051 with its two positions.
+INSERT INTO tdStatPurchaseOrderHistory (OrderID, OrderNumber, OrderType, SupplierID, PurchaseDate, PurchasePeriod, DivisionNr, OrderSum, TaxSum,
+  InternalSum, CurrencyUnit) SELECT 2600051, 'B-26051', 2601, 2600001, '2019-01-10', 2019001, 1, 70, 13.3, 70, 'EUR'
+  WHERE NOT EXISTS (SELECT 1 FROM tdStatPurchaseOrderHistory WHERE OrderID = 2600051);
+INSERT INTO tdStatPurchaseOrderPosHistory (OrderID, OrderPosID, ProductID, PosDesc, Quantity, Unit, Price, InternalPrice) SELECT 2600051, p, pr, d, q, 'Stk', pp, pp
+  FROM (VALUES (2600201, 2600011, 'Kabel', 2, 10), (2600203, 2600012, 'Stecker', 1, 50)) x(p, pr, d, q, pp)
+  WHERE NOT EXISTS (SELECT 1 FROM tdStatPurchaseOrderPosHistory WHERE OrderID = 2600051);
+
+-- ---------------------------------------------------------------------------------------------
+-- 134 BusinessTasks.Reporting.SalesContracts: contract types, terms, the orders a contract makes
+-- per term, the batches that create them with their results, the reorganisation runs' reports
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractTypes (ContractTypeName varchar(50) PRIMARY KEY, ContractTypeDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractAdminReport (ReportID integer PRIMARY KEY, ReportDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractsAdminReportPos (ReportPosID integer PRIMARY KEY, ReportID integer, OrderID integer, OrderPosID integer);
+-- Issue 26's contracts of customer 2600031 (type WART26): a maintenance contract and a rental.
+INSERT INTO tdSalesOrderContractTypes VALUES ('WART26', 'Wartung 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderContracts (ContractID, ContractNumber, ContractDesc, ContractTypeName, CustomerID, StartDate, EndDate) VALUES
+  (2600131, 'V-26131', 'Wartung Kabelanlage', 'WART26', 2600031, '2019-01-01', '2019-12-31'),
+  (2600132, 'V-26132', 'Miete Messgerät', 'WART26', 2600031, '2019-02-01', NULL) ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 041 BusinessTasks.Reporting.HRM: employee groups, time models, employment sub-offices,
+-- personnel service agencies with their batch numbers, bank identifiers, payroll calculation
+-- batches and results
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdEmployeeGroups (EmployeeGroupName varchar(50) PRIMARY KEY, EmployeeGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdEmploymentSubOffices (EmploymentSubOfficeID integer PRIMARY KEY, EmploymentSubOfficeNumber varchar(50),
+  EmploymentSubOfficeDesc varchar(100), AddressID integer);
+CREATE TABLE IF NOT EXISTS tdHRMPersonalServiceAgencies (PSAID integer PRIMARY KEY, PSANumber varchar(50), PSAName varchar(100), Competence varchar(100));
+CREATE TABLE IF NOT EXISTS tdHRMBatchNumbers (BatchNumberID integer PRIMARY KEY, BatchNumber varchar(50), PSAID integer, EmploymentSubOfficeID integer,
+  StartDate timestamp, EndDate timestamp);
+CREATE TABLE IF NOT EXISTS tdBankIdentifiers (BankID integer PRIMARY KEY, GuideNumber varchar(20));
+CREATE TABLE IF NOT EXISTS tdHRMCalculationBatches (BatchID integer PRIMARY KEY, BatchPeriod integer, BatchDate timestamp);
+CREATE TABLE IF NOT EXISTS tdHRMCalculationResults (BatchID integer, EntityID integer, RecordID integer, TimeTypeID integer, Amount numeric(19,4) NOT NULL DEFAULT 0);
+-- Issue 26's employees 2600141/2600142 of group MONT26 (agency 2601), the second one left.
+INSERT INTO tdEmployeeGroups VALUES ('MONT26', 'Montage 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdHRMPersonalServiceAgencies (PSAID, PSANumber, PSAName) VALUES (2601, 'PSA-26', 'Agentur 26') ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, Matchcode, Name1, Name2, City) VALUES (2600141, 'Berg', 'Anna', 'Berg', 'Kiel'), (2600142, 'Tal', 'Ben', 'Tal', 'Husum')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdEmployees (EmployeeID, AddressID, EmployeeNumber, EmployeeGroup, PSAID, EntryDate, ExitDate) VALUES
+  (2600141, 2600141, 'M-26141', 'MONT26', 2601, '2019-01-01', NULL), (2600142, 2600142, 'M-26142', 'MONT26', 2601, '2018-01-01', '2019-06-30') ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- 132 BusinessTasks.Reporting.SalesBasics, 133 SalesCommissions: discount matrices, the price
+-- matrix of customer and product price groups, commission rates per group, commission payment
+-- batches and payments
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tdCommissions (CommissionGroup varchar(50), CustomerGroup varchar(50), ProductGroup varchar(100),
+  CommissionRate numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCommissionPaymentBatches (BatchID integer PRIMARY KEY, BatchDesc varchar(255), BatchDate timestamp);
+CREATE TABLE IF NOT EXISTS tdCommissionPayments (BatchID integer, CommissionID integer, CommissionFactor numeric(19,4) NOT NULL DEFAULT 0,
+  CommissionValue numeric(19,4) NOT NULL DEFAULT 0, PaymentDate timestamp, PaymentValue numeric(19,4) NOT NULL DEFAULT 0);
+-- 070's report field types that no row named: pictures of an address and a product, a horizontal
+-- rule, the dialog and a parameter of a data source.
+INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES
+  (2601, 'AddressMainPicture', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.AddressMainPicture'),
+  (2602, 'ProductMainPicture', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.ProductMainPicture'),
+  (2603, 'HorizontalRule', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.HorizontalRule'),
+  (2604, 'DataSourceDialog', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.DataSourceDialog'),
+  (2605, 'DataSourceParam', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.DataSourceParam')
+  ON CONFLICT DO NOTHING;

@@ -1,7 +1,7 @@
 // Rewrites the T-SQL of the program's statements into PostgreSQL: a small tokenizer builds a tree
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
-// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, @@IDENTITY, N'...', DELETE t, INSERT t, db..name,
+// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, STR, IIF, @@IDENTITY, N'...', DELETE t, INSERT t, db..name,
 // UPDATE t ... FROM joins holding t, name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
 // IF EXISTS ... BEGIN ... END ELSE BEGIN ... END).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
@@ -311,6 +311,8 @@ namespace SqlServer
                 case "NEWID": return "GEN_RANDOM_UUID()";
                 case "SPACE": return "REPEAT(' ', " + R(kids) + ")";
                 case "CHARINDEX": return "STRPOS(" + A(1) + ", " + A(0) + ")";
+                case "STR": return "LPAD(CAST(ROUND(" + A(0) + ", " + (a.Count > 2 ? A(2) : "0") + ") AS text), " + (a.Count > 1 ? A(1) : "10") + ")";
+                case "IIF": return "CASE WHEN " + A(0) + " THEN " + A(1) + " ELSE " + A(2) + " END";
                 case "COUNT": return "CAST(COUNT(" + R(kids) + ") AS integer)";       // T-SQL's COUNT is an int
                 case "ISNUMERIC":                                                      // 1 for a number's text (sign, decimals, exponent), else 0
                     return "(CASE WHEN CAST(" + R(kids) + " AS text) ~ '^[[:space:]]*[-+]?([0-9]+[.]?[0-9]*|[.][0-9]+)([eE][-+]?[0-9]+)?[[:space:]]*$' THEN 1 ELSE 0 END)";
