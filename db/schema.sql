@@ -59,7 +59,6 @@ CREATE TABLE tsInstanceParams (ParamName varchar(100) PRIMARY KEY, DateValue tim
 
 CREATE TABLE tsUsers (
   UserInitials      varchar(50) PRIMARY KEY,
-  UserLanguage      varchar(10),
   UserName          varchar(100),
   UserDesc          varchar(255),
   UserPwd           varchar(255),
@@ -3271,8 +3270,7 @@ ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS GetsDiscount smallint NOT N
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosCommissions (CommissionID integer PRIMARY KEY, OrderID integer, OrderPosID integer, RepresentativeID integer NOT NULL DEFAULT 0,
   Representative integer NOT NULL DEFAULT 0,
   CommissionPercent numeric(19,4) NOT NULL DEFAULT 0, CommissionAmount numeric(19,4) NOT NULL DEFAULT 0, PaymentSum numeric(19,4) NOT NULL DEFAULT 0,
-  CustomerPaymentRate numeric(19,4) NOT NULL DEFAULT 0, PaymentBatchID integer NOT NULL DEFAULT 0,
-  Representative integer NOT NULL DEFAULT 0, Commission numeric(19,4) NOT NULL DEFAULT 0, CommissionBase integer NOT NULL DEFAULT 0,
+  CustomerPaymentRate numeric(19,4) NOT NULL DEFAULT 0, PaymentBatchID integer NOT NULL DEFAULT 0, Commission numeric(19,4) NOT NULL DEFAULT 0, CommissionBase integer NOT NULL DEFAULT 0,
   CommissionGroup varchar(50), CommissionRate numeric(19,4) NOT NULL DEFAULT 0, GroupScale numeric(19,4) NOT NULL DEFAULT 0,
   IndividualValue numeric(19,4) NOT NULL DEFAULT 0,
   GroupRate numeric(19,4) NOT NULL DEFAULT 0, IndividualRate numeric(19,4) NOT NULL DEFAULT 0, CommissionDueType integer NOT NULL DEFAULT 0,
@@ -4530,7 +4528,7 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('wfSysPrintVarTools.DataFunctions', 'LoadSalesOrder', 2, 1, 4, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.EventPrintLoadSalesOrder'),
   ('SmartReport_BusinessObject', 'ReadSalesOrder', 2, 1, 4, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.EventPrintLoadSalesOrder');
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
-  ('BaseRepresentatives', 0, 1, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.CommissionBase'),
+  ('BaseRepresentatives', 0, 3, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.CommissionBase'),
   ('BaseCommissionGroups', 0, 1, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.CommissionBase');
 INSERT INTO tdDiscountLists (DiscountListID, DiscountListDesc) VALUES (9720, 'Rabattliste 9720') ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (9720, 'P-9720', 'Stk') ON CONFLICT DO NOTHING;

@@ -19,6 +19,6 @@ public class ProductionOrderTreeTests
             DataMethods2.glDBExecute(oClientInfo, sSql);
         string sTree = ASPProductionOrders.gsGetProductionOrderTree(oClientInfo, 2800041, false, false, true);
         // No state quantity yet: 0 shown with the position's two decimals.
-        Assert.Contains("Blech 28 0.00 kg", sTree);
+        Assert.Contains("Blech 28 0,00 kg", sTree);
     }
 }

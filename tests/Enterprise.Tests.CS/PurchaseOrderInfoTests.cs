@@ -37,10 +37,10 @@ public class PurchaseOrderInfoTests
 
         string sText = PurchaseOrderInfo.gsGetPaymentTextID(oClientInfo, lOrderID);
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "Sales_PaymentText", "");
-        // The intro with the collection type, 47.60 less 2 % within 10 days, 47.60 within 30 days.
+        // The intro with the collection type, 47,60 less 2 % within 10 days, 47,60 within 30 days.
         Assert.Contains("Zahlbar: per Überweisung", sText);
         Assert.Contains("2 % Skonto", sText);
-        Assert.Contains("46.65", sText);
-        Assert.Contains("47.60", sText);
+        Assert.Contains("46,65", sText);
+        Assert.Contains("47,60", sText);
     }
 }

@@ -101,7 +101,7 @@ public class ReportRows26Tests
         rs = mrsRun(oClientInfo, "InvoiceJournal", "<cboPrintMode>1</cboPrintMode><cboYear>2019</cboYear>");
         Assert.Equal(new[] { "R-26052" }, gasColumn(rs, "OrderNumber"));
         Assert.Equal(new[] { "36" }, gasColumn(rs, "TaxBase"));
-        Assert.Equal(new[] { "42.84" }, gasColumn(rs, "SumGross"));
+        Assert.Equal(new[] { "42,84" }, gasColumn(rs, "SumGross"));
     }
 
     // 118: the forms to print for a sales order are those configured for its order type and its
@@ -201,7 +201,7 @@ public class ReportRows26Tests
         const string sDialog = "<txtSupplier>2600001</txtSupplier><cboOrderType>2</cboOrderType>";
         var rs = mrsRun(oClientInfo, "SupplierOrders", sDialog + "<cboOrder>h.OrderNumber</cboOrder>");
         Assert.Equal(new[] { "B-26051" }, gasColumn(rs, "OrderNumber"));
-        Assert.Equal(new[] { "83.3" }, gasColumn(rs, "OrderSum"));
+        Assert.Equal(new[] { "83,3" }, gasColumn(rs, "OrderSum"));
         Assert.Equal(new[] { "70" }, gasColumn(rs, "InternalSum"));
         rs = mrsRun(oClientInfo, "SupplierProducts", sDialog + "<cboOrder>h.OrderNumber,hp.OrderPosID</cboOrder>");
         Assert.Equal(new[] { "P-26011", "P-26012" }, gasColumn(rs, "ProductNumber"));
