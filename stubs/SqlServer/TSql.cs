@@ -2,8 +2,9 @@
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
 // strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, STR, IIF, @@IDENTITY, N'...', DELETE t, INSERT t, db..name,
-// UPDATE t ... FROM joins holding t, name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
-// IF EXISTS ... BEGIN ... END ELSE BEGIN ... END).
+// UPDATE t ... FROM joins holding t (first or joined), name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
+// IF EXISTS ... BEGIN ... END ELSE BEGIN ... END, LIKE '[_]',
+// CASE ... THEN '' ELSE <int> END).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
 // becomes "name" to match.
 using System;
@@ -93,7 +94,7 @@ namespace SqlServer
                 if (w >= 0) rest.AddRange(new[] { new N { K = 'w', S = "AND" }, new N { K = 'g', Kids = nodes.Skip(w + 1).ToList() } });
                 nodes = rest;
             }
-            // UPDATE t SET c = e, ... FROM <joins holding t, as t or t a, also inside a first (...)>
+            // UPDATE t SET c = e, ... FROM <joins holding t anywhere, as t or t a, also inside a first (...)>
             // [WHERE w]: T-SQL updates the rows of t that the joins give. PostgreSQL would join the
             // target with a second copy (names ambiguous, or the table twice), so the values come
             // from the joins in a subquery tied to the target row through ctid:
@@ -146,8 +147,28 @@ namespace SqlServer
                 nodes = new List<N> { new N { K = 'w', S = "DELETE" }, new N { K = 'w', S = "FROM" }, nodes[d], new N { K = 'w', S = "WHERE" },
                     new N { K = 'w', S = "ctid" }, new N { K = 'w', S = "IN" }, new N { K = 'g', Kids = sel } };
             }
+            CaseInts(nodes);
             Collect(nodes, names);
             return R(nodes);
+        }
+
+        static readonly HashSet<string> IntCalls = new HashSet<string>(StringComparer.OrdinalIgnoreCase)
+        { "DATEDIFF", "DATEPART", "COUNT", "LEN", "YEAR", "MONTH", "DAY", "CHARINDEX" };
+
+        // CASE ... THEN '' ELSE <integer> END: SQL Server converts '' to the CASE's int (0);
+        // PostgreSQL refuses, so the '' becomes 0 where another branch is an int call or number.
+        static void CaseInts(List<N> L)
+        {
+            foreach (var g in L.Where(n => n.K == 'g')) CaseInts(g.Kids);
+            for (int c = L.FindIndex(n => Is(n, "CASE")); c >= 0; c = L.FindIndex(c + 1, n => Is(n, "CASE")))
+            {
+                int e = L.FindIndex(c, n => Is(n, "END"));
+                if (e < 0) return;
+                var vals = Enumerable.Range(c, e - c).Where(j => Is(L[j], "THEN") || Is(L[j], "ELSE")).Select(j => j + 1).ToList();
+                bool bInt = vals.Any(j => L[j].K == 'n' && !L[j].S.Contains(".") || L[j].K == 'w' && IntCalls.Contains(L[j].S) && L[j + 1].K == 'g');
+                foreach (int j in vals)
+                    if (bInt && L[j].S == "''" && (Is(L[j + 1], "ELSE") || Is(L[j + 1], "WHEN") || Is(L[j + 1], "END"))) L[j] = new N { K = 'n', S = "0" };
+            }
         }
 
         static List<N> Parse(string s, ref int p, bool nested)
@@ -201,14 +222,21 @@ namespace SqlServer
         static List<N> Unqualify(List<N> k) =>
             k.Where((n, j) => !((n.K == 'w' || n.K == 'q') && j + 1 < k.Count && k[j + 1].S == ".") && !(n.S == "." && j > 0 && (k[j - 1].K == 'w' || k[j - 1].K == 'q'))).ToList();
 
-        // The name the target t of an UPDATE goes by in its FROM (its alias, or t), where the FROM
-        // starts with t or with a group that starts with it; else null.
-        static string mTargetInFrom(List<N> nodes, int f, string t)
+        // The name the target t of an UPDATE goes by in its FROM (its alias, or t), where t is a
+        // table of the FROM's joins (first, or after a JOIN, also inside a first group); else null.
+        static string mTargetInFrom(List<N> nodes, int f, string t) => mTargetIn(nodes.Skip(f + 1).ToList(), t);
+
+        static string mTargetIn(List<N> L, string t)
         {
-            var L = f + 1 < nodes.Count && nodes[f + 1].K == 'g' ? nodes[f + 1].Kids : nodes.Skip(f + 1).ToList();
-            if (L.Count == 0 || !Is(L[0], t)) return null;
-            N a = L.Count > 2 && Is(L[1], "AS") ? L[2] : L.Count > 1 ? L[1] : null;
-            return a != null && a.K == 'w' && !new[] { "WHERE", "INNER", "LEFT", "RIGHT", "JOIN", "CROSS", "FULL", "ON", "WITH" }.Any(k => Is(a, k)) ? a.S : t;
+            for (int k = 0; k < L.Count && !Is(L[k], "WHERE"); k++)
+            {
+                if (k > 0 && !Is(L[k - 1], "JOIN")) continue;
+                if (k == 0 && L[0].K == 'g' && mTargetIn(L[0].Kids, t) is string g) return g;
+                if (!Is(L[k], t)) continue;
+                N a = k + 2 < L.Count && Is(L[k + 1], "AS") ? L[k + 2] : k + 1 < L.Count ? L[k + 1] : null;
+                return a != null && a.K == 'w' && !new[] { "WHERE", "INNER", "LEFT", "RIGHT", "JOIN", "CROSS", "FULL", "ON", "WITH" }.Any(w => Is(a, w)) ? a.S : t;
+            }
+            return null;
         }
 
         static bool At(string s, int p, char c) => p < s.Length && s[p] == c;
@@ -270,6 +298,8 @@ namespace SqlServer
                 {
                     case 'q': Add(sb, "\"" + n.S.ToLowerInvariant() + "\""); break;
                     case 'g': Add(sb, "(" + R(n.Kids) + ")"); break;
+                    case 's' when i > 0 && Is(L[i - 1], "LIKE"):                             // LIKE 'a[_]b': T-SQL's escaped _ and % -> \_ and \%
+                        Add(sb, n.S.Replace("[_]", "\\_").Replace("[%]", "\\%")); break;
                     case 'o': Add(sb, n.S == "+" && (L[Math.Max(i - 1, 0)].K == 's' || nx?.K == 's') ? "||" : n.S); break;
                     case 'w':
                         string u = n.S.ToUpperInvariant();

@@ -218,10 +218,8 @@ public class SaveHooksTests
 
     // 100 ProductMain, a product saved as the copy of another (txtOrigProductID): the copy takes
     // the source's suppliers with their prices, its sales prices, price list rows, stock info and
-    // budgets under its own keys; the source keeps its own. (Its last step, the names of the
-    // copied descriptions, is an UPDATE ... FROM x JOIN target that the SQL stand-in does not
-    // take yet.)
-    [Fact(Skip = "waits for the stand-in's UPDATE t SET ... FROM x JOIN t form")]
+    // budgets under its own keys; the source keeps its own.
+    [Fact]
     public void ProductCopyTakesTheSourcesPricesSuppliersAndStockInfo()
     {
         var oClientInfo = goSession();
