@@ -172,15 +172,24 @@ public class SaveHooksTests
         oClientInfo.oErrors.bClear();
     }
 
-    // 101 ThresholdPriceLists and 097 PublicAppointmentProposals (on a new variant): plug-ins
-    // that check nothing, joined by their rows; each save passes.
+    // 101 ThresholdPriceLists and 097 PublicAppointmentProposals: plug-ins that check nothing,
+    // joined by their rows; each save passes. Saving an existing variant drops the portal's stored
+    // proposal pages and values of that variant (names with "_" as such), no other's.
     [Fact]
-    public void ThresholdPriceListAndNewAppointmentProposalSavesPass()
+    public void ThresholdPriceListAndAppointmentProposalSavesPass()
     {
         var oClientInfo = goSession();
         gsSaved(oClientInfo, goSave("ThresholdPriceLists", "", "<txtPriceListDesc>Staffel 27</txtPriceListDesc>"));
         gsSaved(oClientInfo, goSave("ThresholdPriceLists", "", "<txtPriceListDesc></txtPriceListDesc>"));
         gsSaved(oClientInfo, goSave("PublicAppointmentProposals", "", "<txtVariantDesc>Termin 27</txtVariantDesc>"));
+
+        DataMethods2.glDBDelete(oClientInfo, "tsClientValues", "ClientID='H12'");
+        foreach (string sName in new[] { "Values_3_1200077_9", "Number_3_1200077", "Values_3_12000770_9", "Number_3_12000771", "NumberX3_1200077", "Values_3_1200077X9" })
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsClientValues (ClientID, ValueName, ClientValue) VALUES ('H12', 'WebPortalParams_PublicProposalPage" + sName + "', '1')");
+        gsSaved(oClientInfo, goSave("PublicAppointmentProposals", "1200077", "<txtVariantDesc>Termin 27</txtVariantDesc>"));
+        Assert.Equal(4, glCount(oClientInfo, "tsClientValues", "ClientID='H12'"));
+        Assert.Equal(0, glCount(oClientInfo, "tsClientValues", "ClientID='H12' AND ValueName IN ('WebPortalParams_PublicProposalPageValues_3_1200077_9', 'WebPortalParams_PublicProposalPageNumber_3_1200077')"));
+        DataMethods2.glDBDelete(oClientInfo, "tsClientValues", "ClientID='H12'");
     }
 
     // 100 ProductValuation (product page 1): a product's stock settings go to the product, its
