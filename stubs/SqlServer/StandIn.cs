@@ -172,12 +172,16 @@ namespace SqlServer
 
         // SQL Server converts a text parameter to the type of its place, NULL to NULL and an empty
         // one to 0 for a number: where a text parameter is NULL or empty, the server is asked the
-        // types of the places.
+        // types of the places. A parameter in two places of different types (VALUES (@ID, ..., @ID)
+        // for an integer and a text column) is asked by its first place, the others renamed.
         static void mTextToPlace(NpgsqlCommand c)
         {
             bool Open(NpgsqlParameter p) => p.NpgsqlDbType == NpgsqlDbType.Text && (p.Value is DBNull || "".Equals(p.Value));
             if (!c.Parameters.Any(Open)) return;
-            using (var d = new NpgsqlCommand(c.CommandText, c.Connection, c.Transaction))
+            var seen = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+            int n = 0;
+            string sql = System.Text.RegularExpressions.Regex.Replace(c.CommandText, @"(?<![@\w])@(\w+)", m => seen.Add(m.Groups[1].Value) ? m.Value : "@tsql_p" + ++n);
+            using (var d = new NpgsqlCommand(sql, c.Connection, c.Transaction))
             {
                 try { NpgsqlCommandBuilder.DeriveParameters(d); }
                 catch (PostgresException) { c.Transaction?.Rollback("tsql"); return; }   // no one type per place: as given

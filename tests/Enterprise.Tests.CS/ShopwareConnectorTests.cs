@@ -157,7 +157,9 @@ public class ShopwareConnectorTests
             oOrder.bLoad(oClientInfo, lConnectorOrderID);
             Assert.Equal((int)wfEnumCustomerAccountMode.Guest, oOrder.oMember.get_lProp("CustomerAccountMode", 0));
             Assert.Equal(((int)wfEnumOrderAddressState.New).ToString(), oOrder.oMember.get_sProp("CustomerState", ""));
-            int lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + oOrder.oMember.get_lProp("CustomerID", 0));
+            int lCustomerID = oOrder.oMember.get_lProp("CustomerID", 0);
+            int lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + lCustomerID);
+            Assert.Equal(lCustomerID.ToString(), DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + lCustomerID));
             Assert.Equal("Berlin", DataMethods.gsGetDBValue(oClientInfo, "City", "tdAddresses", "AddressID=" + lAddressID));
         }
     }
