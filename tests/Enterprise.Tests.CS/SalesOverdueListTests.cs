@@ -15,8 +15,10 @@ public class SalesOverdueListTests
         DataMethods2.glDBDelete(oClientInfo, "tdVisits", "VisitID BETWEEN 1200101 AND 1200109");
         DataMethods2.glDBDelete(oClientInfo, "tdSalesContacts", "ContactID BETWEEN 1200101 AND 1200109");
         DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "AddressID BETWEEN 1200101 AND 1200109");
+        DataMethods2.glDBDelete(oClientInfo, "tdVisitGroups", "VisitGroupID=1200101");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdVisitGroups (VisitGroupID, VisitGroupDesc, VisitIntervalID) VALUES (1200101, 'Besuchsgruppe 12', 2601)");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, City, VisitGroupID) VALUES "
-            + "(1200101, 'A-12101', 'Ueberfaellig', 'Kiel', 2601), (1200102, 'A-12102', 'Kommend', 'Husum', 2601)");
+            + "(1200101, 'A-12101', 'Ueberfaellig', 'Kiel', 1200101), (1200102, 'A-12102', 'Kommend', 'Husum', 1200101)");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSalesContacts (ContactID, ContactDate, ContactDesc, ContactType, RepresentativeID, AddressID) VALUES "
             + "(1200101, '2026-01-10', 'Besuch 1', 9791, 1200101, 1200101), (1200102, '2026-01-11', 'Besuch 2', 9791, 1200101, 1200102), "
             + "(1200103, '2025-01-10', 'Besuch alt', 9791, 1200101, 1200101)");
