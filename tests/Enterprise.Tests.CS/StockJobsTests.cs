@@ -159,6 +159,8 @@ public class StockJobsTests
         Assert.Equal("Teile27", DataMethods.gsGetDBValue(oClientInfo, "SupplierGroup", "tdStatPurchaseDetail", "StatID=2700003"));
         Assert.Equal(250m, DataMethods.gcGetDBValue(oClientInfo, "Turnover", "tdStatPurchaseSupplierGroups", "SupplierGroup='Teile27' AND PurchasePeriod=2024002", 0m));
         Assert.Equal(7m, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdStatPurchaseSupplierGroups", "SupplierGroup='Teile27' AND PurchasePeriod=2024002", 0m));
+        // The details go again, so that a later reorganisation's totals hold only their own data.
+        DataMethods2.glDBDelete(oClientInfo, "tdStatPurchaseDetail", "StatID BETWEEN 2700001 AND 2700009");
     }
 
     [Fact]
