@@ -34,5 +34,10 @@ public class SalesOverdueListTests
         var asDays = new System.Collections.Generic.List<string>();
         for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) asDays.Add(rs[12].sValue);
         Assert.Equal(new[] { "5", "0" }, asDays);
+        // The test's rows go again, so that the other visit-group lists see only their own data.
+        DataMethods2.glDBDelete(oClientInfo, "tdVisits", "VisitID BETWEEN 1200101 AND 1200109");
+        DataMethods2.glDBDelete(oClientInfo, "tdSalesContacts", "ContactID BETWEEN 1200101 AND 1200109");
+        DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "AddressID BETWEEN 1200101 AND 1200109");
+        DataMethods2.glDBDelete(oClientInfo, "tdVisitGroups", "VisitGroupID=1200101");
     }
 }
