@@ -3370,6 +3370,8 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('WebPortal', 'DataSourceGeneralClause', 1, 6, 4, 'dorrador.FrontendApp.WebPortal.Shop', 'dorrador.FrontendApp.WebPortal.Shop.CatalogDataSourceEvent'),
   ('WebPortal', 'DataSourceOrder', 1, 6, 4, 'dorrador.FrontendApp.WebPortal.Shop', 'dorrador.FrontendApp.WebPortal.Shop.DataSourceOrder')
   ON CONFLICT DO NOTHING;
+-- The portal's click log, as the "last viewed" sort (OrderFieldID 112) reads it: a visit's clicks on pages and their values.
+CREATE TABLE IF NOT EXISTS tdWPLogPos (LogID integer NOT NULL, PageID integer NOT NULL, LogValue integer NOT NULL DEFAULT 0, ClickDate timestamp);
 
 -- ---------------------------------------------------------------------------------------------
 -- 137 StockInfo reports: the open target stocks (RptTargetStocksOpen) by its reporting name, with
