@@ -5153,6 +5153,10 @@ INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUE
 INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (73, 'InfoTextOK', '', 'Gutschein hinzugefügt'),
   (73, 'ErrTextUsed', '', 'Gutschein schon verwendet') ON CONFLICT DO NOTHING;
 INSERT INTO tdCouponNumbers (NumberID, CouponID, CouponNumber) VALUES (96111, 9611, 'GS-96111') ON CONFLICT DO NOTHING;
+-- The delivery-address form: a data source's field names (for its mandatory-field message), the
+-- delivery addresses linked to an address (LinkType as the form's CreateDeliveryAddressType).
+CREATE TABLE IF NOT EXISTS tdWPDataSourceFields (DataSourceName varchar(100), FieldName varchar(100), FieldDesc varchar(255), PRIMARY KEY (DataSourceName, FieldName));
+CREATE TABLE IF NOT EXISTS tdDeliveryAddresses (AddressID integer, DeliveryAddressID integer, LinkType integer NOT NULL DEFAULT 0);
 -- The checkout: the order button of the PayPal PLUS page 82 (element 821) turns the cart into a sales order,
 -- which keeps the PayPal sale as its payment reference.
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS PaymentRefInfo varchar(100), ADD COLUMN IF NOT EXISTS MemoText text;

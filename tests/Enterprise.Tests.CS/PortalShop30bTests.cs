@@ -1,4 +1,6 @@
 using static TestSession;
+using System.Collections.Specialized;
+using System.Reflection;
 using System.Web;
 using dorrador.FrontendApp.WebPortal.Base;
 using dorrador.Sys.Data;
@@ -6,7 +8,8 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// 006 WebPortal.Shop's sort orders of the shop's product list (tsSysEvents row DataSourceOrder): the
+// 084's delivery-address form (page 3016, element 30016 from its tdWPElementTypes row) as Portal.aspx
+// posts it. 006 WebPortal.Shop's sort orders of the shop's product list (tsSysEvents row DataSourceOrder): the
 // list's order field and joins as the handler sets them, run as the list's query over two products of
 // their own (shop 30500000 with its order price list, catalog 30500000, a visit's clicks).
 public class PortalShop30bTests
@@ -60,6 +63,50 @@ public class PortalShop30bTests
         finally
         {
             foreach (string sSQL in asCleanUp) DataMethods2.glDBExecute(oClientInfo, sSQL);
+        }
+    }
+
+    static WPPage goPost(ClientInfo oClientInfo, int lPageID, params string[] asForm)
+    {
+        var oRequest = new HttpRequest("", "http://127.0.0.1/Portal.aspx", "");
+        NameValueCollection oForm = oRequest.Form;
+        typeof(NameObjectCollectionBase).GetProperty("IsReadOnly", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(oForm, false);
+        for (int i = 0; i < asForm.Length; i += 2) oForm[asForm[i]] = asForm[i + 1];
+        var oPage = new WPPage();
+        Assert.True(oPage.bInit(new PortalInfo(oClientInfo, 1, oRequest), lPageID));
+        return oPage;
+    }
+
+    [Fact]
+    public void DeliveryAddressFormSavesANewAddressIntoTheCart()
+    {
+        var oClientInfo = goSession();
+        var oPortal = new PortalInfo(oClientInfo, 1, null);
+        int lCartID = dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.glCreateShoppingCart(oPortal);
+        dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, lCartID);
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPElementProperties WHERE ElementID=30016");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (30016, 'Check_Name1', 'Name1')");
+        try
+        {
+            oClientInfo.oErrors.bClear();
+            // Without the mandatory name nothing is saved.
+            Assert.True(goPost(oClientInfo, 3016, "Name1", "", "City", "Köln 30b", "txtEditAddressID", "0", "txtWebPortalCmd", "30016").bExecuteCommand(30016));
+            Assert.Contains("Bitte geben Sie einen Wert", oClientInfo.oErrors.sErrText());
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdAddresses", "City='Köln 30b'"));
+            oClientInfo.oErrors.bClear();
+            Assert.True(goPost(oClientInfo, 3016, "Name1", "Lager 30b", "Street", "Hafenstr. 1", "City", "Köln 30b", "txtEditAddressID", "0", "txtWebPortalCmd", "30016").bExecuteCommand(30016));
+            Assert.Equal("", oClientInfo.oErrors.sErrText());
+            int lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdAddresses", "City='Köln 30b' AND Name1='Lager 30b' AND Matchcode='Lager 30b, Köln 30b'");
+            Assert.NotEqual(0, lAddressID);
+            Assert.Equal(lAddressID, DataMethods.glGetDBValue(oClientInfo, "DeliveryAddressID", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID));
+        }
+        finally
+        {
+            oClientInfo.oErrors.bClear();
+            dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, 0);
+            DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCarts", "ShoppingCartID=" + lCartID);
+            DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "City='Köln 30b'");
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPElementProperties WHERE ElementID=30016");
         }
     }
 }
