@@ -3142,8 +3142,8 @@ CREATE TABLE IF NOT EXISTS tdCustomerGroupDivisionData (CustomerGroup varchar(50
   DeliveryCondition varchar(50), ShipmentCondition varchar(50), PRIMARY KEY (CustomerGroup, DivisionNr));
 CREATE TABLE IF NOT EXISTS tdSalesOrderStates (StateID integer PRIMARY KEY, StateDesc varchar(100), DefaultState smallint NOT NULL DEFAULT 0,
   TransferAccounting smallint NOT NULL DEFAULT 0, ProductPlanningLock smallint NOT NULL DEFAULT 0);
-ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS DefaultPaymentAddress integer NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS DefaultShipmentAddress integer NOT NULL DEFAULT 0;
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS DefaultPaymentAddress integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DefaultShipmentAddress integer DEFAULT 0;
 ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50);
 CREATE TABLE IF NOT EXISTS tdOrderTypeContacts (AddressID integer, ContactID integer, TypeID integer NOT NULL DEFAULT 0, OrderTypeID integer);
 ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;

@@ -8,8 +8,8 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// 084's delivery-address form (page 3016, element 30016 from its tdWPElementTypes row) as Portal.aspx
-// posts it. 006 WebPortal.Shop's sort orders of the shop's product list (tsSysEvents row DataSourceOrder): the
+// 084's delivery-address form and delete (pages 3016 and 3015, elements from their tdWPElementTypes rows) as
+// Portal.aspx posts them. 006 WebPortal.Shop's sort orders of the shop's product list (tsSysEvents row DataSourceOrder): the
 // list's order field and joins as the handler sets them, run as the list's query over two products of
 // their own (shop 30500000 with its order price list, catalog 30500000, a visit's clicks).
 public class PortalShop30bTests
@@ -107,6 +107,48 @@ public class PortalShop30bTests
             DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCarts", "ShoppingCartID=" + lCartID);
             DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "City='Köln 30b'");
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPElementProperties WHERE ElementID=30016");
+        }
+    }
+
+    [Fact]
+    public void DeliveryAddressDeleteSetsTheLinkedCartAddressInactive()
+    {
+        var oClientInfo = goSession();
+        var oPortal = new PortalInfo(oClientInfo, 1, null);
+        string[] asCleanUp = {
+            "DELETE FROM tdAddresses WHERE AddressID BETWEEN 30500000 AND 30500002", "DELETE FROM tdContacts WHERE ContactID=30500000",
+            "DELETE FROM tdCustomers WHERE CustomerID=30500000", "DELETE FROM tdDeliveryAddresses WHERE AddressID=30500000",
+            "DELETE FROM tdWPShoppingCarts WHERE ShoppingCartID=30500000" };
+        foreach (string sSQL in asCleanUp) DataMethods2.glDBExecute(oClientInfo, sSQL);
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, City) VALUES (30500000, '30b-0', 'Kunde 30b', 'Bonn'), " +
+            "(30500001, '30b-1', 'Lager 30b', 'Bonn'), (30500002, '30b-2', 'Filiale 30b', 'Bonn')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdContacts (ContactID, AddressID) VALUES (30500000, 30500000)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdCustomers (CustomerID, AddressID, DefaultShipmentAddress) VALUES (30500000, 30500000, 30500001)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdDeliveryAddresses (AddressID, DeliveryAddressID, LinkType) VALUES (30500000, 30500001, 0)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPShoppingCarts (ShoppingCartID, DeliveryAddressID) VALUES (30500000, 30500002)");
+        ClientValues.gbSetClientValue(oClientInfo, "WebPortalLogin_ContactID", "30500000");
+        dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, 30500000);
+        try
+        {
+            oClientInfo.oErrors.bClear();
+            // The cart's address is not linked to the visitor's address: it stays.
+            Assert.False(goPost(oClientInfo, 3015, "txtCmd", "DELETE", "txtWebPortalCmd", "30015").bExecuteCommand(30015));
+            Assert.Contains("nicht zugeordnet", oClientInfo.oErrors.sErrText());
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdAddresses", "AddressID BETWEEN 30500000 AND 30500002 AND InActive<>0"));
+            oClientInfo.oErrors.bClear();
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWPShoppingCarts SET DeliveryAddressID=30500001 WHERE ShoppingCartID=30500000");
+            Assert.True(goPost(oClientInfo, 3015, "txtCmd", "DELETE", "txtWebPortalCmd", "30015").bExecuteCommand(30015));
+            Assert.Equal("", oClientInfo.oErrors.sErrText());
+            Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "InActive", "tdAddresses", "AddressID=30500001"));
+            // The customer's default shipment address is let go first.
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdCustomers", "CustomerID=30500000 AND DefaultShipmentAddress IS NULL"));
+        }
+        finally
+        {
+            oClientInfo.oErrors.bClear();
+            ClientValues.gbSetClientValue(oClientInfo, "WebPortalLogin_ContactID", "0");
+            dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, 0);
+            foreach (string sSQL in asCleanUp) DataMethods2.glDBExecute(oClientInfo, sSQL);
         }
     }
 }
