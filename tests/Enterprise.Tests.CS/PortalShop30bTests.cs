@@ -8,6 +8,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
+// 082's PayPal PLUS checkout (page 82, element 821) of a cart of two products against the PayPal stand-in;
 // 084's delivery-address form and delete (pages 3016 and 3015, elements from their tdWPElementTypes rows) as
 // Portal.aspx posts them. 006 WebPortal.Shop's sort orders of the shop's product list (tsSysEvents row DataSourceOrder): the
 // list's order field and joins as the handler sets them, run as the list's query over two products of
@@ -147,8 +148,70 @@ public class PortalShop30bTests
         {
             oClientInfo.oErrors.bClear();
             ClientValues.gbSetClientValue(oClientInfo, "WebPortalLogin_ContactID", "0");
+            Toolfunctions.gbSetInfoText(oPortal, "");
             dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, 0);
             foreach (string sSQL in asCleanUp) DataMethods2.glDBExecute(oClientInfo, sSQL);
         }
+    }
+
+    [Fact]
+    public void CheckoutOfTwoProductsBecomesASalesOrderWithBothPositions()
+    {
+        var oClientInfo = goSession();
+        var oPortal = new PortalInfo(oClientInfo, 1, null);
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCartPos WHERE ShoppingCartID=30500010");
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCarts WHERE ShoppingCartID=30500010");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPShoppingCarts (ShoppingCartID) VALUES (30500010)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPShoppingCartPos (PosID, ShoppingCartID, ProductID, Name1, Quantity, Price, PriceS, Unit, CouponNumberID) VALUES " +
+            "(30500011, 30500010, 9471, 'Schraube 30b', 3, 11.9, 35.7, 'Stk', NULL), (30500012, 30500010, 3000001, 'Tasse 30b', 2, 5.95, 11.9, 'Stk', NULL)");
+        dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, 30500010);
+        int lOrderID = 0;
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdProductCustomerPrices WHERE PriceID=30500000");
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdProductCustomers WHERE CustomerID=9470 AND ProductID=3000001");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductCustomers (CustomerID, ProductID, PriceDecimals, CurrUnit) VALUES (9470, 3000001, 2, 'EUR')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductCustomerPrices (PriceID, CustomerID, ProductID, VariantID, Quantity, Price) VALUES (30500000, 9470, 3000001, 0, 1, 4.5)");
+        using (var oServer = new PayPalServer.PayPalServer())
+        {
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsUserPreferences WHERE Preference='BasePayPal_URL'");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsUserPreferences (Preference, UserName, PrefValue) VALUES ('BasePayPal_URL', '*', '" + oServer.BaseUrl + "')");
+            try
+            {
+                oClientInfo.oErrors.bClear();
+                // The cup's price in the cart is not the customer's price (4.50 net for the shop's template
+                // customer, 10.71 gross for two): the order's sum differs from the payment's, nothing is ordered.
+                mCheckout(oClientInfo);
+                Assert.Contains("Der Warenkorb hat sich geändert", oClientInfo.oErrors.sErrText());
+                Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=30500010"));
+                oClientInfo.oErrors.bClear();
+                DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWPShoppingCartPos SET Price=5.355, PriceS=10.71 WHERE PosID=30500012");
+                mCheckout(oClientInfo);
+                Assert.DoesNotContain("Der Warenkorb hat sich geändert", oClientInfo.oErrors.sErrText());
+                lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=30500010 AND CartType=4");
+                Assert.NotEqual(0, lOrderID);
+                Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdSalesOrderPos", "OrderID=" + lOrderID + " AND (ProductID=9471 AND Quantity=3 OR ProductID=3000001 AND Quantity=2)"));
+            }
+            finally
+            {
+                oClientInfo.oErrors.bClear();
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsUserPreferences WHERE Preference='BasePayPal_URL'");
+                dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, 0);
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCartPos WHERE ShoppingCartID=30500010");
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCarts WHERE ShoppingCartID=30500010");
+                DataMethods2.glDBDelete(oClientInfo, "tdSalesOrderPos", "OrderID=" + lOrderID);
+                DataMethods2.glDBDelete(oClientInfo, "tdSalesOrders", "OrderID=" + lOrderID);
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdProductCustomerPrices WHERE PriceID=30500000");
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdProductCustomers WHERE CustomerID=9470 AND ProductID=3000001");
+            }
+        }
+    }
+
+    // PayPal's return to the payment page (the wall creates the payment of the cart, the execute button keeps the
+    // payer), then the order button posted to the page.
+    static void mCheckout(ClientInfo oClientInfo)
+    {
+        var oPage = new WPPage();
+        Assert.True(oPage.bInit(new PortalInfo(oClientInfo, 1, new HttpRequest("", "http://127.0.0.1/Portal.aspx", "URLTYPE=RETURN&PayerID=PAYER-30b")), 82));
+        Assert.True(oPage.bDrawElements(new FastString(), 0));
+        Assert.True(goPost(oClientInfo, 82, "txtWebPortalCmd", "821").bExecuteCommand(821));
     }
 }
