@@ -3136,8 +3136,8 @@ CREATE TABLE IF NOT EXISTS tdCustomerGroupDivisionData (CustomerGroup varchar(50
   DeliveryCondition varchar(50), ShipmentCondition varchar(50), PRIMARY KEY (CustomerGroup, DivisionNr));
 CREATE TABLE IF NOT EXISTS tdSalesOrderStates (StateID integer PRIMARY KEY, StateDesc varchar(100), DefaultState smallint NOT NULL DEFAULT 0,
   TransferAccounting smallint NOT NULL DEFAULT 0, ProductPlanningLock smallint NOT NULL DEFAULT 0);
-ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS DefaultPaymentAddress integer NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS DefaultShipmentAddress integer NOT NULL DEFAULT 0;
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS DefaultPaymentAddress integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DefaultShipmentAddress integer DEFAULT 0;
 ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50);
 CREATE TABLE IF NOT EXISTS tdOrderTypeContacts (AddressID integer, ContactID integer, TypeID integer NOT NULL DEFAULT 0, OrderTypeID integer);
 ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
@@ -3364,6 +3364,8 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('WebPortal', 'DataSourceGeneralClause', 1, 6, 4, 'dorrador.FrontendApp.WebPortal.Shop', 'dorrador.FrontendApp.WebPortal.Shop.CatalogDataSourceEvent'),
   ('WebPortal', 'DataSourceOrder', 1, 6, 4, 'dorrador.FrontendApp.WebPortal.Shop', 'dorrador.FrontendApp.WebPortal.Shop.DataSourceOrder')
   ON CONFLICT DO NOTHING;
+-- The portal's click log, as the "last viewed" sort (OrderFieldID 112) reads it: a visit's clicks on pages and their values.
+CREATE TABLE IF NOT EXISTS tdWPLogPos (LogID integer NOT NULL, PageID integer NOT NULL, LogValue integer NOT NULL DEFAULT 0, ClickDate timestamp);
 
 -- ---------------------------------------------------------------------------------------------
 -- 137 StockInfo reports: the open target stocks (RptTargetStocksOpen) by its reporting name, with
@@ -5145,6 +5147,10 @@ INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUE
 INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (73, 'InfoTextOK', '', 'Gutschein hinzugefügt'),
   (73, 'ErrTextUsed', '', 'Gutschein schon verwendet') ON CONFLICT DO NOTHING;
 INSERT INTO tdCouponNumbers (NumberID, CouponID, CouponNumber) VALUES (96111, 9611, 'GS-96111') ON CONFLICT DO NOTHING;
+-- The delivery-address form: a data source's field names (for its mandatory-field message), the
+-- delivery addresses linked to an address (LinkType as the form's CreateDeliveryAddressType).
+CREATE TABLE IF NOT EXISTS tdWPDataSourceFields (DataSourceName varchar(100), FieldName varchar(100), FieldDesc varchar(255), PRIMARY KEY (DataSourceName, FieldName));
+CREATE TABLE IF NOT EXISTS tdDeliveryAddresses (AddressID integer, DeliveryAddressID integer, LinkType integer NOT NULL DEFAULT 0);
 -- The checkout: the order button of the PayPal PLUS page 82 (element 821) turns the cart into a sales order,
 -- which keeps the PayPal sale as its payment reference.
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS PaymentRefInfo varchar(100), ADD COLUMN IF NOT EXISTS MemoText text;
