@@ -785,6 +785,21 @@ CREATE TABLE tdCostBookingSessionPos (PosID serial PRIMARY KEY, SessionID intege
 CREATE TABLE IF NOT EXISTS tdBookingJournalCostAcc (JournalCostAccID serial PRIMARY KEY);
 ALTER TABLE tdBookingJournalCostAcc ADD COLUMN IF NOT EXISTS CostSessionPosID integer;
 ALTER TABLE tdBookingJournalCostAcc ADD COLUMN IF NOT EXISTS DebitAmountInternal numeric(19,4);
+-- 123: the cost journals read a journal line's booking, account, cost center/objective and project
+ALTER TABLE tdBookingJournalCostAcc ADD COLUMN IF NOT EXISTS CreditAmountInternal numeric(19,4),
+  ADD COLUMN IF NOT EXISTS JournalPosID integer, ADD COLUMN IF NOT EXISTS SessionPosID integer,
+  ADD COLUMN IF NOT EXISTS SessionPosSplitID integer, ADD COLUMN IF NOT EXISTS ReferenceMainPosID integer,
+  ADD COLUMN IF NOT EXISTS ImpersonalAccountID integer, ADD COLUMN IF NOT EXISTS CostCenter integer,
+  ADD COLUMN IF NOT EXISTS CostObjective integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProjectID integer,
+  ADD COLUMN IF NOT EXISTS DivisionNr integer, ADD COLUMN IF NOT EXISTS BookingDate timestamp;
+INSERT INTO tdCostCenter (CostCenterID, CostCenterNumber) VALUES (26500001, 'KS-26b1'), (26500002, 'KS-26b2') ON CONFLICT DO NOTHING;
+INSERT INTO tdCostObjectives (CostObjectiveID, CostObjectiveNumber) VALUES (26500001, 'KT-26b1') ON CONFLICT DO NOTHING;
+INSERT INTO tdImpersonalAccounts (AccountID, AccountNumber, AccountDesc) VALUES (26500001, '26b4711', 'Konto 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdBookingJournalCostAcc (JournalCostAccID, ImpersonalAccountID, CostCenter, CostObjective, DivisionNr, BookingDate,
+  DebitAmountInternal, CreditAmountInternal) VALUES
+  (26500001, 26500001, 26500001, 26500001, 1, '2019-03-01', 100, 0), (26500002, 26500001, 26500001, 26500001, 1, '2019-04-01', 0, 40),
+  (26500003, 26500001, 26500002, 0, 1, '2019-04-02', 7.5, 0), (26500004, 26500001, 26500001, 26500001, 2, '2019-04-03', 999, 0)
+ON CONFLICT DO NOTHING;
 -- 057: house bank accounts, payment and debit advice batches with their positions, supplier banks
 CREATE TABLE IF NOT EXISTS tdBankAccounts (BankAccountID integer PRIMARY KEY);
 ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS BankAccountName varchar(100);
@@ -2315,6 +2330,12 @@ CREATE TABLE IF NOT EXISTS tdBookingTemplates (TemplateID integer PRIMARY KEY, T
   TaxKey integer NOT NULL DEFAULT 0, BookingText varchar(255));
 ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS SessionID integer, ADD COLUMN IF NOT EXISTS SessionPosID integer,
   ADD COLUMN IF NOT EXISTS DocumentNumber varchar(50);
+-- 123's cost journals read a journal line's document date and a split's text, account and tax
+ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS DocumentDate timestamp, ADD COLUMN IF NOT EXISTS DocumentNumber2 varchar(50);
+ALTER TABLE tdBookingSessionPosSplit ADD COLUMN IF NOT EXISTS SplitBookingText varchar(255), ADD COLUMN IF NOT EXISTS AccountID integer,
+  ADD COLUMN IF NOT EXISTS TaxAmountInternal numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdBookingSessionPos ADD COLUMN IF NOT EXISTS TaxAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BookingSplitNet smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostAccounting smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS DefaultCostCenterID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DefaultCostObjectiveID integer NOT NULL DEFAULT 0;
 -- 058 periodic bookings: the templates (IntervalType 0 monthly, 1 every two months, 2 quarterly, 3 half-yearly,
@@ -4746,7 +4767,7 @@ CREATE TABLE IF NOT EXISTS tdPOSOpenItemPayments (OpenItemID integer NOT NULL, P
   PaymentDate timestamp, AmountPayed numeric(19,4) NOT NULL DEFAULT 0, CurrUnit varchar(10), PaymentConditionID integer,
   EmployeeID integer, IsPaymentComplete smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPOSClose (CloseID integer PRIMARY KEY, PointOfSaleID integer NOT NULL DEFAULT 0, CloseDate timestamp,
-  EmployeeID integer);
+  EmployeeID integer, CloseNumber integer);
 CREATE TABLE IF NOT EXISTS tdPOSCloseSalesOrders (CloseID integer NOT NULL, OrderID integer NOT NULL);
 INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
   ('POSClose', 'dorrador.BusinessTasks.Sales.POS', 'ClosePOSReport', 'dorrador.BusinessTasks.Sales.POS.ClosePOSReport'),
@@ -5403,12 +5424,18 @@ CREATE TABLE IF NOT EXISTS tdProductCustomerVariants (CustomerID integer, Varian
 CREATE TABLE IF NOT EXISTS tdDocumentCatalogs (CatalogID integer PRIMARY KEY, CatalogDesc varchar(255), CatalogTree varchar(255));
 CREATE TABLE IF NOT EXISTS tdDocumentCatalogDocuments (CatalogID integer, DocumentID integer);
 CREATE TABLE IF NOT EXISTS tdEUVATCheck (CustomerID integer, SupplierID integer, EUVATNumber varchar(50), TaxEUCountry varchar(10), EUVATErrorCode integer,
-  EUVATCheckDate timestamp, EUVATValidFrom timestamp, EUVATValidTill timestamp, EUVATResultName varchar(10));
+  EUVATCheckDate timestamp, EUVATValidFrom timestamp, EUVATValidTill timestamp, EUVATResultName varchar(10), EUVATResultCity varchar(10),
+  EUVATResultPostalCode varchar(10), EUVATResultStreet varchar(10), ConfirmationRefusedBy varchar(100));
 CREATE TABLE IF NOT EXISTS tdEUVATErrorCode (CodeID integer PRIMARY KEY, Description varchar(255));
 CREATE TABLE IF NOT EXISTS tdTaxBusinessPartners (TaxID integer PRIMARY KEY, TaxDesc varchar(100), SalesTax smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdIndustrySectorGroups (IndustryGroupName varchar(50) PRIMARY KEY, IndustryGroupDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdIndustrySectors (SectorID integer PRIMARY KEY, SectorName varchar(100), GroupName varchar(50));
 CREATE TABLE IF NOT EXISTS tdProductUsages (ProductUsageID integer PRIMARY KEY, ProductUsageDesc varchar(100));
+INSERT INTO tdCustomers (CustomerID, CustomerNumber, EUVATNumber, Division) VALUES (26500001, 'K-26b1', 'AT26500001', 0),
+  (26500002, 'K-26b2', 'DE26500002', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdEUVATErrorCode (CodeID, Description) VALUES (26500001, 'Fehler 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdEUVATCheck (CustomerID, EUVATNumber, TaxEUCountry, EUVATErrorCode, EUVATCheckDate, EUVATResultName, EUVATResultCity)
+  SELECT 26500001, 'AT26500001', 'AT', 26500001, '2019-05-02', 'A', 'B' WHERE NOT EXISTS (SELECT 1 FROM tdEUVATCheck WHERE CustomerID=26500001);
 
 -- ---------------------------------------------------------------------------------------------
 -- 118 BusinessTasks.PrintServices: which forms print for a document (gsGetFormsToPrint): per

@@ -1,0 +1,58 @@
+using static TestSession;
+using dorrador.BusinessTasks.Reporting.wfIRptInterface;
+using dorrador.Sys.Data;
+using Xunit;
+
+// Issue 26 (continued): further report rows of tsReportingPage run as the report viewer runs
+// them (caption, header, page count, first page, footers) on the "26b" data of db/schema.sql.
+public class ReportRows26bTests
+{
+    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog)
+    {
+        IRptInterface oRpt = goReport(oClientInfo, sReport);
+        string sParams = "<DlgParams><REPORT>" + sReport + "</REPORT>" + sDialog + "</DlgParams>";
+        string sInfo = "", sRepeat = "";
+        Assert.NotNull(oRpt.gsGetRptCaption(oClientInfo, sParams));
+        Assert.NotNull(oRpt.goGetRptHeader(oClientInfo, sParams));
+        Assert.True(oRpt.glGetRptPageCount(oClientInfo, sParams, ref sInfo) >= 1, sReport);
+        Recordset rs = oRpt.grsGetRptBody(oClientInfo, sParams, 1);
+        oRpt.goGetRptFooter(oClientInfo, sParams, ref sRepeat);
+        return rs;
+    }
+
+    static string[] masColumnWhere(Recordset rs, string sField, string sKeyField, string sKey)
+    {
+        var a = new System.Collections.Generic.List<string>();
+        for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) if (rs[sKeyField].sValue == sKey) a.Add(rs[sField].sValue);
+        return a.ToArray();
+    }
+
+    // 123 cost journals: the lines of the cost centers asked for (of the current division), one
+    // a booking or summed per account; the cost-object journal leaves lines without an object out.
+    [Fact]
+    public void CostJournalsListTheLinesOfACostCenterAndObject()
+    {
+        var oClientInfo = goSession();
+        const string sRange = "<txtCostCenterFromExt>KS-26b1</txtCostCenterFromExt><txtCostCenterToExt>KS-26b2</txtCostCenterToExt>";
+        var rs = mrsRun(oClientInfo, "CostCenterJournalMult", sRange + "<cboSorting>jc.BookingDate</cboSorting>");
+        Assert.Equal(new[] { "26500001", "26500001", "26500002" }, gasColumn(rs, "rptGroupValue"));
+        Assert.Equal(new[] { "100", "0", "7,5" }, gasColumn(rs, "DebitAmountInternal"));
+        Assert.Equal(new[] { "0", "40", "0" }, gasColumn(rs, "CreditAmountInternal"));
+        rs = mrsRun(oClientInfo, "CostObjectiveJournalMult", "<cboView>Compact</cboView>");
+        Assert.Equal(new[] { "100" }, masColumnWhere(rs, "SumDebitAmountInternal", "rptGroupValue", "26500001"));
+        Assert.Equal(new[] { "40" }, masColumnWhere(rs, "SumCreditAmountInternal", "rptGroupValue", "26500001"));
+    }
+
+    // 122 EU VAT checks: a customer with a foreign VAT number shows its checks with the results
+    // in words and the error code's text; a German number is not listed.
+    [Fact]
+    public void EUVATCheckListShowsForeignCustomersChecks()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "EUVATCustomersCheck", "");
+        Assert.Equal(new[] { "stimmt überein" }, masColumnWhere(rs, "EUVATResultName", "RptGroupValue", "26500001"));
+        Assert.Equal(new[] { "stimmt nicht überein" }, masColumnWhere(rs, "EUVATResultCity", "RptGroupValue", "26500001"));
+        Assert.Equal(new[] { "Fehler 26b" }, masColumnWhere(rs, "Description", "RptGroupValue", "26500001"));
+        Assert.Empty(masColumnWhere(rs, "EUVATNumber", "RptGroupValue", "26500002"));
+    }
+}
