@@ -3053,7 +3053,24 @@ CREATE TABLE IF NOT EXISTS tdProductionProposals (ProposalID integer PRIMARY KEY
   Quantity numeric(19,4) NOT NULL DEFAULT 0, ProposalText varchar(255), UserName varchar(50), CreationDate timestamp);
 CREATE TABLE IF NOT EXISTS tdBasicProductionOrders (OrderID integer PRIMARY KEY, BPOrderNumber varchar(50), ProductID integer NOT NULL DEFAULT 0,
   VariantID integer NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, ResultBaseQuantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50),
-  Quantity numeric(19,4) NOT NULL DEFAULT 0, MemoText text, DeliveryDate timestamp, DivisionNr integer NOT NULL DEFAULT 0, IsCompleted smallint NOT NULL DEFAULT 0);
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, MemoText text, DeliveryDate timestamp, DivisionNr integer NOT NULL DEFAULT 0, IsCompleted smallint NOT NULL DEFAULT 0,
+  SubProposalDate timestamp);
+-- 127: a basic production order's results (product, variants) and the parts each result took (positions, their variants)
+CREATE TABLE IF NOT EXISTS tdBasicProductionResults (ResultID integer PRIMARY KEY, OrderID integer NOT NULL DEFAULT 0, ProductionDate timestamp,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), WarehouseID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBasicProductionResultVariants (ResultID integer NOT NULL, VariantID integer NOT NULL, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBasicProductionResultPos (OrderPosID integer PRIMARY KEY, ResultID integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), WarehouseID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBasicProductionResultPosVariants (OrderPosID integer NOT NULL, VariantID integer NOT NULL, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, BaseUnit, BaseDecimals) VALUES (26500001, 'P-26b1', 'Tisch 26b', 'Stk', 0),
+  (26500002, 'P-26b2', 'Platte 26b', 'Stk', 0), (26500003, 'P-26b3', 'Bein 26b', 'Stk', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdBasicProductionOrders (OrderID, BPOrderNumber, ProductID, BaseQuantity, ResultBaseQuantity, Quantity, Unit, DivisionNr, IsCompleted) VALUES
+  (26500001, 'BP-26b1', 26500001, 10, 4, 10, 'Stk', 1, 0), (26500002, 'BP-26b2', 26500001, 5, 5, 5, 'Stk', 1, 0),
+  (26500003, 'BP-26b3', 26500001, 8, 0, 8, 'Stk', 1, 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdBasicProductionResults (ResultID, OrderID, ProductionDate, Quantity, Unit) VALUES (26500001, 26500001, '2019-06-03', 4, 'Stk')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdBasicProductionResultPos (OrderPosID, ResultID, ProductID, Quantity, Unit) VALUES (26500001, 26500001, 26500002, 4, 'Stk'),
+  (26500002, 26500001, 26500003, 16, 'Stk') ON CONFLICT DO NOTHING;
 INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc) VALUES (1, 'Bestellung'), (3, 'Lieferung') ON CONFLICT DO NOTHING;
 -- 128 PurchaseHistory SerialNumbers: the type initials its card shows for a purchase order
 ALTER TABLE tdPurchaseOrderTypes ADD COLUMN IF NOT EXISTS TypeInitials varchar(10);

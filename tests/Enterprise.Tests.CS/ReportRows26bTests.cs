@@ -55,4 +55,22 @@ public class ReportRows26bTests
         Assert.Equal(new[] { "Fehler 26b" }, masColumnWhere(rs, "Description", "RptGroupValue", "26500001"));
         Assert.Empty(masColumnWhere(rs, "EUVATNumber", "RptGroupValue", "26500002"));
     }
+
+    // 127 basic production: the open orders (not completed, less produced than ordered; the others
+    // only when asked for) and the parts a result of an order took.
+    [Fact]
+    public void BasicProductionReportsListOpenOrdersAndTheirResultParts()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "BasicProductionOrders", "<txtOrderNumberFrom>BP-26b1</txtOrderNumberFrom>" +
+            "<txtOrderNumberTo>BP-26b3</txtOrderNumberTo><cboOrder>BPO.BPOrderNumber</cboOrder>");
+        Assert.Equal(new[] { "BP-26b1" }, gasColumn(rs, "BPOrderNumber"));
+        Assert.Equal(new[] { "4" }, gasColumn(rs, "ResultBaseQuantity"));
+        rs = mrsRun(oClientInfo, "BasicProductionOrderDetails", "<txtProductionOrder>26500001</txtProductionOrder><cboORDER>P.ProductNumber</cboORDER>");
+        Assert.Equal(new[] { "P-26b2", "P-26b3" }, gasColumn(rs, "ProductNumber"));
+        Assert.Equal(new[] { "4", "16" }, gasColumn(rs, "Quantity"));
+        rs = mrsRun(oClientInfo, "BasicProductionOrders", "<txtOrderNumberFrom>BP-26b1</txtOrderNumberFrom>" +
+            "<txtOrderNumberTo>BP-26b3</txtOrderNumberTo><cboOrder>BPO.BPOrderNumber</cboOrder><chkAlsoClosed>-1</chkAlsoClosed>");
+        Assert.Equal(new[] { "BP-26b1", "BP-26b2", "BP-26b3" }, gasColumn(rs, "BPOrderNumber"));
+    }
 }
