@@ -5431,6 +5431,30 @@ INSERT INTO tdPurchaseOrderTaxes (OrderID, TaxKey, TaxRate, TaxBase, TaxValue) S
   WHERE NOT EXISTS (SELECT 1 FROM tdPurchaseOrderTaxes WHERE OrderID = 2600052);
 
 -- ---------------------------------------------------------------------------------------------
+-- 040 BusinessTasks.Reporting.CMS: the visitors' click log of the CMS sites and groups (the
+-- entity a site or group logs its value as), the forum groups, topics and entries
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdCMSSites ADD COLUMN IF NOT EXISTS Logtype varchar(50);
+ALTER TABLE tdCMSSiteGroups ADD COLUMN IF NOT EXISTS Logtype varchar(50);
+CREATE TABLE IF NOT EXISTS tdCMSLog (LogID serial PRIMARY KEY, ClientID varchar(50), ClickTime timestamp, SiteID integer, GroupID integer,
+  LogValue varchar(50), RemoteIP varchar(50), HostName varchar(255), CultureName varchar(20), UserAgent varchar(500));
+CREATE TABLE IF NOT EXISTS tdCMSForumGroups (ForumGroupID integer PRIMARY KEY, ForumGroupDesc varchar(255), ForumGroupTree varchar(255),
+  ForumGroupOwner varchar(50));
+CREATE TABLE IF NOT EXISTS tdCMSForumTopics (ForumTopicID integer PRIMARY KEY, ForumGroupID integer NOT NULL DEFAULT 0, ForumTopicDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSForumEntries (ForumEntryID integer PRIMARY KEY, ForumTopicID integer NOT NULL DEFAULT 0, AddressID integer,
+  ContactID integer, EntryName varchar(255), EntryContent text, EntryPublish smallint NOT NULL DEFAULT 0, CreationDate timestamp, IP varchar(50));
+INSERT INTO tdCMSSiteGroups (SiteGroupID, SiteGroupDesc, SiteGroupTree) VALUES (26500001, 'Gruppe 26b', '1.26500001.') ON CONFLICT DO NOTHING;
+INSERT INTO tdCMSLog (LogID, ClientID, ClickTime, SiteID, GroupID, RemoteIP) VALUES (26500001, 'C26b', '2019-07-01 10:00', 1, 26500001, '10.0.0.1'),
+  (26500002, 'C26b', '2019-07-02 09:00', 2, 26500001, '10.0.0.2'), (26500003, 'X26b', '2019-07-01 11:00', 1, 1, '10.0.0.3') ON CONFLICT DO NOTHING;
+INSERT INTO tdCMSForumGroups (ForumGroupID, ForumGroupDesc, ForumGroupTree, ForumGroupOwner) VALUES (26500001, 'Forum 26b', '26500001.', 'ADM'),
+  (26500002, 'Unterforum 26b', '26500001.26500002.', 'ADM') ON CONFLICT DO NOTHING;
+INSERT INTO tdCMSForumTopics (ForumTopicID, ForumGroupID, ForumTopicDesc) VALUES (26500001, 26500001, 'Thema 26b'), (26500002, 26500002, 'Frage 26b')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdCMSForumEntries (ForumEntryID, ForumTopicID, EntryName, EntryContent, EntryPublish, CreationDate) VALUES
+  (26500001, 26500001, 'Beitrag 26b1', 'Text', -1, '2019-07-01'), (26500002, 26500002, 'Beitrag 26b2', 'Text', 0, '2019-07-02')
+  ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
 -- 122 BusinessTasks.Reporting.BaseLists (and 108's optional entity fields): product sets and
 -- their parts, customers' product variants, document catalogs, EU VAT number checks with their
 -- error codes, business partners' tax kinds, industry sectors, product relation usages

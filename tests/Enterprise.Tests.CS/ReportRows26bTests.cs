@@ -73,4 +73,20 @@ public class ReportRows26bTests
             "<txtOrderNumberTo>BP-26b3</txtOrderNumberTo><cboOrder>BPO.BPOrderNumber</cboOrder><chkAlsoClosed>-1</chkAlsoClosed>");
         Assert.Equal(new[] { "BP-26b1", "BP-26b2", "BP-26b3" }, gasColumn(rs, "BPOrderNumber"));
     }
+
+    // 040 CMS: a visitor's clicks with the site and group they were on; the forum entries of a
+    // group (with its subgroups only when asked for), published or not.
+    [Fact]
+    public void CmsLogAndForumReportsListClicksAndEntries()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "CMSLog", "<txtParamClientID>C26b</txtParamClientID><cboOrder>ClickTime</cboOrder>");
+        Assert.Equal(new[] { "Willkommen", "Neuheiten" }, gasColumn(rs, "SiteDesc"));
+        Assert.Equal(new[] { "Gruppe 26b", "Gruppe 26b" }, gasColumn(rs, "SiteGroupDesc"));
+        rs = mrsRun(oClientInfo, "ForumEntries", "<txtForumGroupID>26500001</txtForumGroupID><cboOrder>fe.EntryName</cboOrder>");
+        Assert.Equal(new[] { "Beitrag 26b1" }, gasColumn(rs, "EntryName"));
+        rs = mrsRun(oClientInfo, "ForumEntries", "<txtForumGroupID>26500001</txtForumGroupID><chkWithSubGroups>-1</chkWithSubGroups><cboOrder>fe.EntryName</cboOrder>");
+        Assert.Equal(new[] { "Thema 26b", "Frage 26b" }, gasColumn(rs, "ForumTopicDesc"));
+        Assert.Equal(new[] { "Ja", "Nein" }, gasColumn(rs, "EntryPublish"));
+    }
 }
