@@ -3367,6 +3367,15 @@ CREATE TABLE IF NOT EXISTS tdInventoryPosSerialNumbers (PosID integer, PosVarian
   BalanceSystem numeric(19,4));
 ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS Unit integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DeleteUnUsed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsClosed smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CloseUser varchar(50), ADD COLUMN IF NOT EXISTS CloseDate timestamp;
+-- 138 inventory reports: an inventory's division and memo, a position's count date and counter
+ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS DivisionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Memo text;
+ALTER TABLE tdInventoryPos ADD COLUMN IF NOT EXISTS CountDate timestamp, ADD COLUMN IF NOT EXISTS CountUser varchar(50);
+INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID) VALUES (26500001, 'Lager 26b', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdInventory (InventoryID, InventoryDesc, CountDate, WarehouseID, DivisionID, Memo, IsClosed, CloseDate) VALUES
+  (26500001, 'Inventur 26b', '2019-12-30', 26500001, 1, 'Jahresinventur 26b', -1, '2019-12-31') ON CONFLICT DO NOTHING;
+INSERT INTO tdInventoryPos (PosID, InventoryID, InventoryPosID, ProductID, WarehouseID, BalanceSystem, BalanceCount, Unit, PriceOpen, PriceClose,
+  CountDate, CountUser) VALUES (26500001, 26500001, 1, 26500002, 26500001, 10, 8, 'Stk', 2.5, 2.5, '2019-12-30', 'ADM'),
+  (26500002, 26500001, 2, 26500003, 26500001, 4, 4, 'Stk', 1, 1, '2019-12-30', 'ADM') ON CONFLICT DO NOTHING;
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS StockWithDrawalType integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdStockSessions (SessionID integer PRIMARY KEY, SessionDesc varchar(100), EditDate timestamp, MovementDate timestamp,
   MovementType integer NOT NULL DEFAULT 0, Processmode integer NOT NULL DEFAULT 0, UserName varchar(50), DivisionNr integer NOT NULL DEFAULT 0, ReadOnly smallint NOT NULL DEFAULT 0);

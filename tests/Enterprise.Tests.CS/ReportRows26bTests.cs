@@ -1,6 +1,7 @@
 using static TestSession;
 using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
+using System.Linq;
 using Xunit;
 
 // Issue 26 (continued): further report rows of tsReportingPage run as the report viewer runs
@@ -88,5 +89,30 @@ public class ReportRows26bTests
         rs = mrsRun(oClientInfo, "ForumEntries", "<txtForumGroupID>26500001</txtForumGroupID><chkWithSubGroups>-1</chkWithSubGroups><cboOrder>fe.EntryName</cboOrder>");
         Assert.Equal(new[] { "Thema 26b", "Frage 26b" }, gasColumn(rs, "ForumTopicDesc"));
         Assert.Equal(new[] { "Ja", "Nein" }, gasColumn(rs, "EntryPublish"));
+    }
+
+    // 138 inventory: the counting list and protocol of an inventory (with counter and count date),
+    // its valuation at the opening and closing price, the differences of the closed inventories
+    // (a position counted right is left out) and the products' last inventory date.
+    [Fact]
+    public void InventoryReportsCountValueAndCompareTheInventory()
+    {
+        var oClientInfo = goSession();
+        const string sInventory = "<txtInventory>26500001</txtInventory><cboOrder>tdProducts.ProductNumber</cboOrder>";
+        var rs = mrsRun(oClientInfo, "CountingList", sInventory + "<chkShowBalanceSystem>-1</chkShowBalanceSystem>");
+        Assert.Equal(new[] { "P-26b2", "P-26b3" }, gasColumn(rs, "ProductNumber"));
+        Assert.Equal(new[] { "10", "4" }, gasColumn(rs, "BalanceSystem"));
+        rs = mrsRun(oClientInfo, "CountingProtocol", sInventory + "<cboUnitType>InventoryUnit</cboUnitType>");
+        Assert.Equal(new[] { "8", "4" }, gasColumn(rs, "BalanceCount"));
+        Assert.Equal(new[] { "Administrator", "Administrator" }, gasColumn(rs, "UserName"));
+        rs = mrsRun(oClientInfo, "ValuationList", sInventory);
+        Assert.Equal(new[] { "25,0000", "4,0000" }, gasColumn(rs, "PriceOpenSum"));
+        Assert.Equal(new[] { "20,0000", "4,0000" }, gasColumn(rs, "PriceCloseSum"));
+        rs = mrsRun(oClientInfo, "DifferencyList", "<cboOrder>tdProducts.ProductNumber</cboOrder><cboUnitType>SystemUnit</cboUnitType>" +
+            "<chkShowOnlyDifferences>-1</chkShowOnlyDifferences><txtCloseDateFrom>01.12.2019</txtCloseDateFrom><txtCloseDateTo>31.12.2019</txtCloseDateTo>");
+        Assert.Equal(new[] { "P-26b2" }, masColumnWhere(rs, "ProductNumber", "RptGroupValue", "26500001"));
+        Assert.Equal(new[] { "-5" }, masColumnWhere(rs, "DifferenceValue", "RptGroupValue", "26500001"));
+        rs = mrsRun(oClientInfo, "StocklistLastInventoryDate", "<cboOrder>p.ProductNumber</cboOrder><txtDateFrom>31.12.2019</txtDateFrom><txtDateTo>31.12.2019</txtDateTo>");
+        Assert.Equal(new[] { "31.12.2019", "31.12.2019" }, masColumnWhere(rs, "CloseDate", "Matchcode", "Platte 26b").Concat(masColumnWhere(rs, "CloseDate", "Matchcode", "Bein 26b")));
     }
 }
