@@ -2955,6 +2955,9 @@ CREATE TABLE IF NOT EXISTS tdResourceCatalogAllocations (AllocationID integer PR
 CREATE TABLE IF NOT EXISTS tdWorkProcesses (WorkProcessID integer PRIMARY KEY, WorkCenterID integer NOT NULL DEFAULT 0, WorkProcessNumber varchar(50),
   Name1 varchar(100), Name2 varchar(100), WorkProcessGroup varchar(50));
 ALTER TABLE tdWorkProcesses ADD COLUMN IF NOT EXISTS WorkProcessNumber varchar(50);
+-- 052's work processes hold the resources they use (042's report lists them per resource)
+CREATE TABLE IF NOT EXISTS tdWorkProcessResources (WorkProcessID integer NOT NULL, ResourceID integer NOT NULL, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  ResourceGroupID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdComponentTimeTypes (ComponentTimeTypeID integer PRIMARY KEY, TimeDesc varchar(100));
 ALTER TABLE tdResourcePlannings ADD COLUMN IF NOT EXISTS IsReadOnly smallint NOT NULL DEFAULT 0;
 -- The calendar allocations of a planning (121 Planning.bDelete removes them with the planning).
@@ -4443,6 +4446,15 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
   ('ManufacturingComponents', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'Components', 'dorrador.BusinessTasks.Reporting.Manufacturing.Components'),
   ('WorkProcessResources', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'WorkProcessResources', 'dorrador.BusinessTasks.Reporting.Manufacturing.WorkProcessResources')
 ON CONFLICT DO NOTHING;
+-- Work processes 26b with their resources; the first is a position of component 26b.
+INSERT INTO tdWorkProcesses (WorkProcessID, WorkProcessNumber, Name1) VALUES (26500001, 'AG-26b1', 'Fräsen 26b'), (26500002, 'AG-26b2', 'Bohren 26b')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdResources (ResourceID, ResourceDesc) VALUES (26500001, 'Fräse 26b'), (26500002, 'Bohrer 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkProcessResources (WorkProcessID, ResourceID, Quantity)
+  SELECT w, r, 1 FROM (VALUES (26500001, 26500001), (26500002, 26500001), (26500002, 26500002)) v(w, r)
+  WHERE NOT EXISTS (SELECT 1 FROM tdWorkProcessResources WHERE WorkProcessID=26500001);
+INSERT INTO tdComponents (ComponentID, DescriptionText) VALUES (26500001, 'Stückliste 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentID) VALUES (26500001, 3, 26500001, 26500001) ON CONFLICT DO NOTHING;
 ALTER TABLE tdComponentPosTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(100);
 INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (9421, 'PA-9421', 9381, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
 INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,
@@ -5134,7 +5146,8 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
 -- their states), the serial/charge links between orders, its work plan with positions and times.
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionTimes (OrderPosTimeID integer PRIMARY KEY, ProductionOrderPosID integer NOT NULL DEFAULT 0,
   BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0, TimeValue numeric(19,4) NOT NULL DEFAULT 0, WagePerTime numeric(19,4) NOT NULL DEFAULT 0,
-  WageTimeUnit varchar(20), CostTypeID integer NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0, IsResourceTime smallint NOT NULL DEFAULT 0);
+  WageTimeUnit varchar(20), CostTypeID integer NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0, IsResourceTime smallint NOT NULL DEFAULT 0,
+  TimeTypeID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionCosts (OrderPosCostID integer PRIMARY KEY, ProductionOrderPosID integer NOT NULL DEFAULT 0,
   CostTypeID integer NOT NULL DEFAULT 0, CostValue numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateTimes (POPosStateTimeID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
@@ -5160,7 +5173,7 @@ CREATE TABLE IF NOT EXISTS tdProductionProposalStates (ProposalID integer NOT NU
 INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, IsPosState, IsConfirm) VALUES (9385, 'Material bestätigt', 3, 2, -1, -1) ON CONFLICT DO NOTHING;
 -- The plan costs of an order: material 9382 costs 2.50 a piece (cost type 9381, per unit).
 CREATE TABLE IF NOT EXISTS tdCostTypes (CostTypeID integer PRIMARY KEY, CostTypeDesc varchar(100), IsFixedAll smallint NOT NULL DEFAULT 0,
-  IsFixedPerProcess smallint NOT NULL DEFAULT 0, IsCostPerUnit smallint NOT NULL DEFAULT 0);
+  IsFixedPerProcess smallint NOT NULL DEFAULT 0, IsCostPerUnit smallint NOT NULL DEFAULT 0, CostDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdProductCostTypes (ProductID integer, CostTypeID integer, CostValue numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ProductID, CostTypeID));
 CREATE TABLE IF NOT EXISTS tdCalculationCostTypeDefaults (CostTypeID integer PRIMARY KEY, ValuationID integer NOT NULL DEFAULT 0, UseProductionPos smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderCosts (ProductionCostID integer PRIMARY KEY, RecordTypeID integer NOT NULL DEFAULT 0, ProductionOrderID integer,

@@ -115,4 +115,16 @@ public class ReportRows26bTests
         rs = mrsRun(oClientInfo, "StocklistLastInventoryDate", "<cboOrder>p.ProductNumber</cboOrder><txtDateFrom>31.12.2019</txtDateFrom><txtDateTo>31.12.2019</txtDateTo>");
         Assert.Equal(new[] { "31.12.2019", "31.12.2019" }, masColumnWhere(rs, "CloseDate", "Matchcode", "Platte 26b").Concat(masColumnWhere(rs, "CloseDate", "Matchcode", "Bein 26b")));
     }
+
+    // 042: the work processes that use a resource, each with the bill it is a position of (a work
+    // process in no bill is listed without one); another resource's processes are left out.
+    [Fact]
+    public void WorkProcessResourcesListTheProcessesOfAResource()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "WorkProcessResources", "<txtResourceID>26500001</txtResourceID>");
+        Assert.Equal(new[] { "AG-26b1", "AG-26b2" }, gasColumn(rs, "WorkProcessNumber"));
+        Assert.Equal(new[] { "Stückliste 26b", "" }, gasColumn(rs, "DescriptionText"));
+        Assert.Equal(new[] { "AG-26b2" }, gasColumn(mrsRun(oClientInfo, "WorkProcessResources", "<txtResourceID>26500002</txtResourceID>"), "WorkProcessNumber"));
+    }
 }
