@@ -5494,6 +5494,14 @@ CREATE TABLE IF NOT EXISTS tdTaxBusinessPartners (TaxID integer PRIMARY KEY, Tax
 CREATE TABLE IF NOT EXISTS tdIndustrySectorGroups (IndustryGroupName varchar(50) PRIMARY KEY, IndustryGroupDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdIndustrySectors (SectorID integer PRIMARY KEY, SectorName varchar(100), GroupName varchar(50));
 CREATE TABLE IF NOT EXISTS tdProductUsages (ProductUsageID integer PRIMARY KEY, ProductUsageDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdMarketingAttributes (AttributeName varchar(50) PRIMARY KEY, AttributeDesc varchar(100));
+INSERT INTO tdMarketingAttributes (AttributeName, AttributeDesc) VALUES ('M26b', 'Stammkunde 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdIndustrySectorGroups (IndustryGroupName, IndustryGroupDesc) VALUES ('G26b', 'Handwerk 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdIndustrySectors (SectorID, SectorName, GroupName) VALUES (26500001, 'Tischler 26b', 'G26b'), (26500002, 'Maler 26b', 'G26b')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, MarketingAttribute) VALUES (26500001, 'A-26b1', 'Holz 26b', 'M26b'),
+  (26500002, 'A-26b2', 'Farbe 26b', NULL) ON CONFLICT DO NOTHING;
+INSERT INTO tdAddressSectors (AddressID, IndustrySectorID) VALUES (26500001, 26500001), (26500002, 26500002) ON CONFLICT DO NOTHING;
 INSERT INTO tdCustomers (CustomerID, CustomerNumber, EUVATNumber, Division) VALUES (26500001, 'K-26b1', 'AT26500001', 0),
   (26500002, 'K-26b2', 'DE26500002', 0) ON CONFLICT DO NOTHING;
 INSERT INTO tdEUVATErrorCode (CodeID, Description) VALUES (26500001, 'Fehler 26b') ON CONFLICT DO NOTHING;

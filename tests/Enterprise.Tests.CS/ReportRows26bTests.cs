@@ -127,4 +127,17 @@ public class ReportRows26bTests
         Assert.Equal(new[] { "Stückliste 26b", "" }, gasColumn(rs, "DescriptionText"));
         Assert.Equal(new[] { "AG-26b2" }, gasColumn(mrsRun(oClientInfo, "WorkProcessResources", "<txtResourceID>26500002</txtResourceID>"), "WorkProcessNumber"));
     }
+
+    // 122: the addresses of an industry group's sectors with their marketing attribute (an address
+    // without one keeps its row); a sector asked for narrows the list.
+    [Fact]
+    public void IndustrySectorAddressesListTheAddressesOfAGroupsSectors()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "IndustrySectorAddresses", "<txtIndustryGrpExt>G26b</txtIndustryGrpExt>");
+        Assert.Equal(new[] { "A-26b2", "A-26b1" }, gasColumn(rs, "AddressNumber"));
+        Assert.Equal(new[] { "", "Stammkunde 26b" }, gasColumn(rs, "AttributeDesc"));
+        rs = mrsRun(oClientInfo, "IndustrySectorAddresses", "<txtIndustryGrpExt>G26b</txtIndustryGrpExt><txtIndustryExt>Tischler 26b</txtIndustryExt>");
+        Assert.Equal(new[] { "Holz 26b" }, gasColumn(rs, "Matchcode"));
+    }
 }
