@@ -2271,7 +2271,8 @@ CREATE TABLE IF NOT EXISTS tdResourcePlanningAllocation (PlanningID integer, Pla
   MaxUsage integer NOT NULL DEFAULT 100, IsGroup smallint NOT NULL DEFAULT 0, GroupMasterID integer NOT NULL DEFAULT 0,
   ResourceMasterID integer NOT NULL DEFAULT 0, State integer NOT NULL DEFAULT 0, Priority integer, AllocationReminderDate timestamp,
   PRIMARY KEY (PlanningID, PlanningAllocationID));
-CREATE TABLE IF NOT EXISTS tdComponents (ComponentID integer PRIMARY KEY, DescriptionText varchar(255));
+CREATE TABLE IF NOT EXISTS tdComponents (ComponentID integer PRIMARY KEY, DescriptionText varchar(255), DrawingNumber varchar(100),
+  CreationDate timestamp, ChangeDate timestamp, ChangeReason varchar(255));
 ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS ComponentID integer NOT NULL DEFAULT 0;
 -- The time models (their entries are in section 021's tdTimeModelEntries) that a resource has
 -- itself or takes from its resource type.
@@ -5502,6 +5503,11 @@ INSERT INTO tdIndustrySectors (SectorID, SectorName, GroupName) VALUES (26500001
 INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, MarketingAttribute) VALUES (26500001, 'A-26b1', 'Holz 26b', 'M26b'),
   (26500002, 'A-26b2', 'Farbe 26b', NULL) ON CONFLICT DO NOTHING;
 INSERT INTO tdAddressSectors (AddressID, IndustrySectorID) VALUES (26500001, 26500001), (26500002, 26500002) ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, ProductType) VALUES (26500004, 'P-26b4', 'Baugruppe 26b', 2601) ON CONFLICT DO NOTHING;
+INSERT INTO tdDimensionValues (ValueID, ValueDesc) VALUES (26500001, 'A 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponents (ComponentID, DescriptionText, ProductID, VersionID, Status, DrawingNumber, ChangeReason) VALUES
+  (26500002, 'Entwurf 26b', 26500004, 26500001, 0, 'Z-26b1', 'neu'), (26500003, 'Serie 26b', 26500004, 26500001, 1, 'Z-26b2', 'frei')
+  ON CONFLICT DO NOTHING;
 INSERT INTO tdCustomers (CustomerID, CustomerNumber, EUVATNumber, Division) VALUES (26500001, 'K-26b1', 'AT26500001', 0),
   (26500002, 'K-26b2', 'DE26500002', 0) ON CONFLICT DO NOTHING;
 INSERT INTO tdEUVATErrorCode (CodeID, Description) VALUES (26500001, 'Fehler 26b') ON CONFLICT DO NOTHING;

@@ -140,4 +140,19 @@ public class ReportRows26bTests
         rs = mrsRun(oClientInfo, "IndustrySectorAddresses", "<txtIndustryGrpExt>G26b</txtIndustryGrpExt><txtIndustryExt>Tischler 26b</txtIndustryExt>");
         Assert.Equal(new[] { "Holz 26b" }, gasColumn(rs, "Matchcode"));
     }
+
+    // 122: the bills of a resource-list product with version, status in words and drawing number;
+    // a status asked for narrows them, -1 lists all.
+    [Fact]
+    public void ProductComponentListShowsTheBillsOfAProductByStatus()
+    {
+        var oClientInfo = goSession();
+        const string sProduct = "<txtProductFromExt>P-26b4</txtProductFromExt><txtProductToExt>P-26b4</txtProductToExt><cboOrder>pc.DescriptionText</cboOrder>";
+        var rs = mrsRun(oClientInfo, "ProductComponentList", sProduct + "<cboStatus>0</cboStatus>");
+        Assert.Equal(new[] { "Z-26b1" }, gasColumn(rs, "DrawingNumber"));
+        Assert.Equal(new[] { "Entwicklung" }, gasColumn(rs, "Status"));
+        rs = mrsRun(oClientInfo, "ProductComponentList", sProduct + "<cboStatus>-1</cboStatus>");
+        Assert.Equal(new[] { "Entwurf 26b", "Serie 26b" }, gasColumn(rs, "DescriptionText"));
+        Assert.Equal(new[] { "Entwicklung", "Freigegeben" }, gasColumn(rs, "Status"));
+    }
 }
