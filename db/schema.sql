@@ -1900,7 +1900,8 @@ CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceL
   PriceListType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdDiscountLists (DiscountListID integer PRIMARY KEY, DiscountListDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY, ConditionDesc varchar(255));
-CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100), CurrUnit varchar(10),
+  PriceType integer NOT NULL DEFAULT 0);
 -- 101 (issue 27): a price or discount list's type (0 normal, else an action list), the list it
 -- is based on and its action list; discount matrices likewise; the price and discount matrices of
 -- product and customer price groups; delivery export formats and their columns; the orders a
@@ -1915,6 +1916,11 @@ CREATE TABLE IF NOT EXISTS tdDiscountMatrixMain (MainMatrixID integer PRIMARY KE
 CREATE TABLE IF NOT EXISTS tdPriceGroupsProducts (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPriceMatrix (MatrixID integer PRIMARY KEY, PriceGroupProduct varchar(50), PriceGroupCustomer varchar(50),
   Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0);
+-- 132's price matrix report: customer price group 0-26b (gross, EUR) with two quantity tiers of product group 0-26b
+INSERT INTO tdPriceGroupsCustomers (PriceGroupName, PriceGroupDesc, CurrUnit, PriceType) VALUES ('0-26b', 'Kunden 26b', 'EUR', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdPriceGroupsProducts (PriceGroupName, PriceGroupDesc) VALUES ('0-26b', 'Artikel 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdPriceMatrix (MatrixID, PriceGroupProduct, PriceGroupCustomer, Quantity, Price) VALUES (26500001, '0-26b', '0-26b', 0, 12),
+  (26500002, '0-26b', '0-26b', 10, 11.5) ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdDiscountMatrix (MatrixID integer PRIMARY KEY, PriceGroupProduct varchar(50), PriceGroupCustomer varchar(50),
   Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0, MainMatrixID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdDeliveryExports (FormatName varchar(100) PRIMARY KEY, FormatDesc varchar(255));

@@ -155,4 +155,17 @@ public class ReportRows26bTests
         Assert.Equal(new[] { "Entwurf 26b", "Serie 26b" }, gasColumn(rs, "DescriptionText"));
         Assert.Equal(new[] { "Entwicklung", "Freigegeben" }, gasColumn(rs, "Status"));
     }
+
+    // 132 price matrix by customer price group: the product group's tiers with the customer group's
+    // currency and price type in words; the group shows on its first tier only.
+    [Fact]
+    public void PriceMatrixListsTheTiersOfACustomerPriceGroup()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "PriceMatrix", "<cboViewBy>1</cboViewBy>");
+        Assert.Equal(new[] { "12", "11,5" }, masColumnWhere(rs, "Price", "RptGroupPriceGroup", "0-26b"));
+        Assert.Equal(new[] { "0-26b", "" }, masColumnWhere(rs, "PriceGroup", "RptGroupPriceGroup", "0-26b"));
+        Assert.Equal(new[] { "EUR", "EUR" }, masColumnWhere(rs, "CurrUnit", "RptGroupPriceGroup", "0-26b"));
+        Assert.Equal(new[] { "Brutto", "Brutto" }, masColumnWhere(rs, "CASE", "RptGroupPriceGroup", "0-26b"));
+    }
 }
