@@ -723,6 +723,8 @@ CREATE TABLE tdProductVariants (
   VariantText           text,
   IsExpired             smallint NOT NULL DEFAULT 0,
   MainVariantID         integer NOT NULL DEFAULT 0,
+  StockNotification     numeric(19,4) NOT NULL DEFAULT 0,
+  StockNotificationMax  numeric(19,4) NOT NULL DEFAULT 0,
   EANNumber             varchar(50),
   DimensionCombinations varchar(100)
 );
@@ -2118,7 +2120,7 @@ CREATE TABLE IF NOT EXISTS tdSupplierProjectProductPrices (PriceID integer PRIMA
 CREATE TABLE IF NOT EXISTS tdSupplierProjectProductDiscounts (DiscountID integer PRIMARY KEY, ProductID integer, SupplierProjectID integer,
   Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductStockNotifications (ProductID integer, VariantID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0,
-  StockNotification numeric(19,4) NOT NULL DEFAULT 0);
+  StockNotification numeric(19,4) NOT NULL DEFAULT 0, StockNotificationMax numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVariants (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0,
   OrderID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdExternalProductionOrders (OrderID integer PRIMARY KEY, PurchaseOrderID integer NOT NULL DEFAULT 0,
@@ -4882,7 +4884,14 @@ INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUE
 -- (its web row, name, stock notice, price) and product 1401 of group WS14 in shop 14.
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS MatchcodeAdd varchar(50),
-  ADD COLUMN IF NOT EXISTS StockNotification numeric(19,4) NOT NULL DEFAULT 0;
+  ADD COLUMN IF NOT EXISTS StockNotification numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS StockNotificationMax numeric(19,4) NOT NULL DEFAULT 0;
+-- 127's reorder-level list: the parts' reorder levels (26b3's of division 1) and stocks
+UPDATE tdProducts SET StockNotification=5, StockNotificationMax=30 WHERE ProductID IN (26500002, 26500003);
+INSERT INTO tdProductStockNotifications (ProductID, VariantID, DivisionNr, StockNotification, StockNotificationMax)
+  SELECT 26500003, 0, 1, 20, 50 WHERE NOT EXISTS (SELECT 1 FROM tdProductStockNotifications WHERE ProductID=26500003);
+INSERT INTO tdProductStockInfo (ProductID, VariantID, DivisionNr, Stock)
+  SELECT p, 0, 1, q FROM (VALUES (26500002, 8), (26500003, 4)) v(p, q) WHERE NOT EXISTS (SELECT 1 FROM tdProductStockInfo WHERE ProductID=26500002);
 ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS NoPriceText varchar(255),
   ADD COLUMN IF NOT EXISTS OnlyB2B smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS HotTopic smallint NOT NULL DEFAULT 0;
 INSERT INTO tdProducts (ProductID, ProductNumber, ProductGroup, Name1, BaseUnit, ProductType, Taxation) VALUES
