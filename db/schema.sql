@@ -4886,12 +4886,6 @@ INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUE
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS MatchcodeAdd varchar(50),
   ADD COLUMN IF NOT EXISTS StockNotification numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS StockNotificationMax numeric(19,4) NOT NULL DEFAULT 0;
--- 127's reorder-level list: the parts' reorder levels (26b3's of division 1) and stocks
-UPDATE tdProducts SET StockNotification=5, StockNotificationMax=30 WHERE ProductID IN (26500002, 26500003);
-INSERT INTO tdProductStockNotifications (ProductID, VariantID, DivisionNr, StockNotification, StockNotificationMax)
-  SELECT 26500003, 0, 1, 20, 50 WHERE NOT EXISTS (SELECT 1 FROM tdProductStockNotifications WHERE ProductID=26500003);
-INSERT INTO tdProductStockInfo (ProductID, VariantID, DivisionNr, Stock)
-  SELECT p, 0, 1, q FROM (VALUES (26500002, 8), (26500003, 4)) v(p, q) WHERE NOT EXISTS (SELECT 1 FROM tdProductStockInfo WHERE ProductID=26500002);
 ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS NoPriceText varchar(255),
   ADD COLUMN IF NOT EXISTS OnlyB2B smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS HotTopic smallint NOT NULL DEFAULT 0;
 INSERT INTO tdProducts (ProductID, ProductNumber, ProductGroup, Name1, BaseUnit, ProductType, Taxation) VALUES

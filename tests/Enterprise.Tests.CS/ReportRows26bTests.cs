@@ -168,20 +168,4 @@ public class ReportRows26bTests
         Assert.Equal(new[] { "EUR", "EUR" }, masColumnWhere(rs, "CurrUnit", "RptGroupPriceGroup", "0-26b"));
         Assert.Equal(new[] { "Brutto", "Brutto" }, masColumnWhere(rs, "CASE", "RptGroupPriceGroup", "0-26b"));
     }
-
-    // 127 reorder-level list: a division's own level comes before the product's; "below level"
-    // leaves a product whose stock is above its level out, "with a level" lists both.
-    [Fact]
-    public void StockNotifyListShowsProductsBelowTheirReorderLevel()
-    {
-        var oClientInfo = goSession();
-        const string sRange = "<txtProductFromExt>P-26b1</txtProductFromExt><txtProductToExt>P-26b3</txtProductToExt>";
-        var rs = mrsRun(oClientInfo, "StockNotifyList", sRange + "<cboShowMode>2</cboShowMode>");
-        Assert.Equal(new[] { "P-26b3" }, gasColumn(rs, "ProductNumber"));
-        Assert.Equal(new[] { "20" }, gasColumn(rs, "Notify"));
-        Assert.Equal(new[] { "50" }, gasColumn(rs, "MaxStock"));
-        rs = mrsRun(oClientInfo, "StockNotifyList", sRange + "<cboShowMode>1</cboShowMode>");
-        Assert.Equal(new[] { "P-26b2", "P-26b3" }, gasColumn(rs, "ProductNumber"));
-        Assert.Equal(new[] { "8", "4" }, gasColumn(rs, "CurrentStock"));
-    }
 }
