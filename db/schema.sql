@@ -723,6 +723,8 @@ CREATE TABLE tdProductVariants (
   VariantText           text,
   IsExpired             smallint NOT NULL DEFAULT 0,
   MainVariantID         integer NOT NULL DEFAULT 0,
+  StockNotification     numeric(19,4) NOT NULL DEFAULT 0,
+  StockNotificationMax  numeric(19,4) NOT NULL DEFAULT 0,
   EANNumber             varchar(50),
   DimensionCombinations varchar(100)
 );
@@ -785,6 +787,21 @@ CREATE TABLE tdCostBookingSessionPos (PosID serial PRIMARY KEY, SessionID intege
 CREATE TABLE IF NOT EXISTS tdBookingJournalCostAcc (JournalCostAccID serial PRIMARY KEY);
 ALTER TABLE tdBookingJournalCostAcc ADD COLUMN IF NOT EXISTS CostSessionPosID integer;
 ALTER TABLE tdBookingJournalCostAcc ADD COLUMN IF NOT EXISTS DebitAmountInternal numeric(19,4);
+-- 123: the cost journals read a journal line's booking, account, cost center/objective and project
+ALTER TABLE tdBookingJournalCostAcc ADD COLUMN IF NOT EXISTS CreditAmountInternal numeric(19,4),
+  ADD COLUMN IF NOT EXISTS JournalPosID integer, ADD COLUMN IF NOT EXISTS SessionPosID integer,
+  ADD COLUMN IF NOT EXISTS SessionPosSplitID integer, ADD COLUMN IF NOT EXISTS ReferenceMainPosID integer,
+  ADD COLUMN IF NOT EXISTS ImpersonalAccountID integer, ADD COLUMN IF NOT EXISTS CostCenter integer,
+  ADD COLUMN IF NOT EXISTS CostObjective integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProjectID integer,
+  ADD COLUMN IF NOT EXISTS DivisionNr integer, ADD COLUMN IF NOT EXISTS BookingDate timestamp;
+INSERT INTO tdCostCenter (CostCenterID, CostCenterNumber) VALUES (26500001, 'KS-26b1'), (26500002, 'KS-26b2') ON CONFLICT DO NOTHING;
+INSERT INTO tdCostObjectives (CostObjectiveID, CostObjectiveNumber) VALUES (26500001, 'KT-26b1') ON CONFLICT DO NOTHING;
+INSERT INTO tdImpersonalAccounts (AccountID, AccountNumber, AccountDesc) VALUES (26500001, '26b4711', 'Konto 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdBookingJournalCostAcc (JournalCostAccID, ImpersonalAccountID, CostCenter, CostObjective, DivisionNr, BookingDate,
+  DebitAmountInternal, CreditAmountInternal) VALUES
+  (26500001, 26500001, 26500001, 26500001, 1, '2019-03-01', 100, 0), (26500002, 26500001, 26500001, 26500001, 1, '2019-04-01', 0, 40),
+  (26500003, 26500001, 26500002, 0, 1, '2019-04-02', 7.5, 0), (26500004, 26500001, 26500001, 26500001, 2, '2019-04-03', 999, 0)
+ON CONFLICT DO NOTHING;
 -- 057: house bank accounts, payment and debit advice batches with their positions, supplier banks
 CREATE TABLE IF NOT EXISTS tdBankAccounts (BankAccountID integer PRIMARY KEY);
 ALTER TABLE tdBankAccounts ADD COLUMN IF NOT EXISTS BankAccountName varchar(100);
@@ -1885,7 +1902,8 @@ CREATE TABLE IF NOT EXISTS tdPriceLists (PriceListID integer PRIMARY KEY, PriceL
   PriceListType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdDiscountLists (DiscountListID integer PRIMARY KEY, DiscountListDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY, ConditionDesc varchar(255));
-CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100), CurrUnit varchar(10),
+  PriceType integer NOT NULL DEFAULT 0);
 -- 101 (issue 27): a price or discount list's type (0 normal, else an action list), the list it
 -- is based on and its action list; discount matrices likewise; the price and discount matrices of
 -- product and customer price groups; delivery export formats and their columns; the orders a
@@ -1900,6 +1918,11 @@ CREATE TABLE IF NOT EXISTS tdDiscountMatrixMain (MainMatrixID integer PRIMARY KE
 CREATE TABLE IF NOT EXISTS tdPriceGroupsProducts (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdPriceMatrix (MatrixID integer PRIMARY KEY, PriceGroupProduct varchar(50), PriceGroupCustomer varchar(50),
   Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0);
+-- 132's price matrix report: customer price group 0-26b (gross, EUR) with two quantity tiers of product group 0-26b
+INSERT INTO tdPriceGroupsCustomers (PriceGroupName, PriceGroupDesc, CurrUnit, PriceType) VALUES ('0-26b', 'Kunden 26b', 'EUR', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdPriceGroupsProducts (PriceGroupName, PriceGroupDesc) VALUES ('0-26b', 'Artikel 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdPriceMatrix (MatrixID, PriceGroupProduct, PriceGroupCustomer, Quantity, Price) VALUES (26500001, '0-26b', '0-26b', 0, 12),
+  (26500002, '0-26b', '0-26b', 10, 11.5) ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdDiscountMatrix (MatrixID integer PRIMARY KEY, PriceGroupProduct varchar(50), PriceGroupCustomer varchar(50),
   Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0, MainMatrixID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdDeliveryExports (FormatName varchar(100) PRIMARY KEY, FormatDesc varchar(255));
@@ -2097,7 +2120,7 @@ CREATE TABLE IF NOT EXISTS tdSupplierProjectProductPrices (PriceID integer PRIMA
 CREATE TABLE IF NOT EXISTS tdSupplierProjectProductDiscounts (DiscountID integer PRIMARY KEY, ProductID integer, SupplierProjectID integer,
   Quantity numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductStockNotifications (ProductID integer, VariantID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0,
-  StockNotification numeric(19,4) NOT NULL DEFAULT 0);
+  StockNotification numeric(19,4) NOT NULL DEFAULT 0, StockNotificationMax numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVariants (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0,
   OrderID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdExternalProductionOrders (OrderID integer PRIMARY KEY, PurchaseOrderID integer NOT NULL DEFAULT 0,
@@ -2256,7 +2279,8 @@ CREATE TABLE IF NOT EXISTS tdResourcePlanningAllocation (PlanningID integer, Pla
   MaxUsage integer NOT NULL DEFAULT 100, IsGroup smallint NOT NULL DEFAULT 0, GroupMasterID integer NOT NULL DEFAULT 0,
   ResourceMasterID integer NOT NULL DEFAULT 0, State integer NOT NULL DEFAULT 0, Priority integer, AllocationReminderDate timestamp,
   PRIMARY KEY (PlanningID, PlanningAllocationID));
-CREATE TABLE IF NOT EXISTS tdComponents (ComponentID integer PRIMARY KEY, DescriptionText varchar(255));
+CREATE TABLE IF NOT EXISTS tdComponents (ComponentID integer PRIMARY KEY, DescriptionText varchar(255), DrawingNumber varchar(100),
+  CreationDate timestamp, ChangeDate timestamp, ChangeReason varchar(255));
 ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS ComponentID integer NOT NULL DEFAULT 0;
 -- The time models (their entries are in section 021's tdTimeModelEntries) that a resource has
 -- itself or takes from its resource type.
@@ -2315,6 +2339,12 @@ CREATE TABLE IF NOT EXISTS tdBookingTemplates (TemplateID integer PRIMARY KEY, T
   TaxKey integer NOT NULL DEFAULT 0, BookingText varchar(255));
 ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS SessionID integer, ADD COLUMN IF NOT EXISTS SessionPosID integer,
   ADD COLUMN IF NOT EXISTS DocumentNumber varchar(50);
+-- 123's cost journals read a journal line's document date and a split's text, account and tax
+ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS DocumentDate timestamp, ADD COLUMN IF NOT EXISTS DocumentNumber2 varchar(50);
+ALTER TABLE tdBookingSessionPosSplit ADD COLUMN IF NOT EXISTS SplitBookingText varchar(255), ADD COLUMN IF NOT EXISTS AccountID integer,
+  ADD COLUMN IF NOT EXISTS TaxAmountInternal numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdBookingSessionPos ADD COLUMN IF NOT EXISTS TaxAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BookingSplitNet smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostAccounting smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS DefaultCostCenterID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DefaultCostObjectiveID integer NOT NULL DEFAULT 0;
 -- 058 periodic bookings: the templates (IntervalType 0 monthly, 1 every two months, 2 quarterly, 3 half-yearly,
@@ -2928,6 +2958,9 @@ CREATE TABLE IF NOT EXISTS tdResourceCatalogAllocations (AllocationID integer PR
 CREATE TABLE IF NOT EXISTS tdWorkProcesses (WorkProcessID integer PRIMARY KEY, WorkCenterID integer NOT NULL DEFAULT 0, WorkProcessNumber varchar(50),
   Name1 varchar(100), Name2 varchar(100), WorkProcessGroup varchar(50));
 ALTER TABLE tdWorkProcesses ADD COLUMN IF NOT EXISTS WorkProcessNumber varchar(50);
+-- 052's work processes hold the resources they use (042's report lists them per resource)
+CREATE TABLE IF NOT EXISTS tdWorkProcessResources (WorkProcessID integer NOT NULL, ResourceID integer NOT NULL, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  ResourceGroupID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdComponentTimeTypes (ComponentTimeTypeID integer PRIMARY KEY, TimeDesc varchar(100));
 ALTER TABLE tdResourcePlannings ADD COLUMN IF NOT EXISTS IsReadOnly smallint NOT NULL DEFAULT 0;
 -- The calendar allocations of a planning (121 Planning.bDelete removes them with the planning).
@@ -3026,7 +3059,24 @@ CREATE TABLE IF NOT EXISTS tdProductionProposals (ProposalID integer PRIMARY KEY
   Quantity numeric(19,4) NOT NULL DEFAULT 0, ProposalText varchar(255), UserName varchar(50), CreationDate timestamp);
 CREATE TABLE IF NOT EXISTS tdBasicProductionOrders (OrderID integer PRIMARY KEY, BPOrderNumber varchar(50), ProductID integer NOT NULL DEFAULT 0,
   VariantID integer NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, ResultBaseQuantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50),
-  Quantity numeric(19,4) NOT NULL DEFAULT 0, MemoText text, DeliveryDate timestamp, DivisionNr integer NOT NULL DEFAULT 0, IsCompleted smallint NOT NULL DEFAULT 0);
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, MemoText text, DeliveryDate timestamp, DivisionNr integer NOT NULL DEFAULT 0, IsCompleted smallint NOT NULL DEFAULT 0,
+  SubProposalDate timestamp);
+-- 127: a basic production order's results (product, variants) and the parts each result took (positions, their variants)
+CREATE TABLE IF NOT EXISTS tdBasicProductionResults (ResultID integer PRIMARY KEY, OrderID integer NOT NULL DEFAULT 0, ProductionDate timestamp,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), WarehouseID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBasicProductionResultVariants (ResultID integer NOT NULL, VariantID integer NOT NULL, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBasicProductionResultPos (OrderPosID integer PRIMARY KEY, ResultID integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), WarehouseID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBasicProductionResultPosVariants (OrderPosID integer NOT NULL, VariantID integer NOT NULL, Quantity numeric(19,4) NOT NULL DEFAULT 0);
+INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, BaseUnit, BaseDecimals) VALUES (26500001, 'P-26b1', 'Tisch 26b', 'Stk', 0),
+  (26500002, 'P-26b2', 'Platte 26b', 'Stk', 0), (26500003, 'P-26b3', 'Bein 26b', 'Stk', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdBasicProductionOrders (OrderID, BPOrderNumber, ProductID, BaseQuantity, ResultBaseQuantity, Quantity, Unit, DivisionNr, IsCompleted) VALUES
+  (26500001, 'BP-26b1', 26500001, 10, 4, 10, 'Stk', 1, 0), (26500002, 'BP-26b2', 26500001, 5, 5, 5, 'Stk', 1, 0),
+  (26500003, 'BP-26b3', 26500001, 8, 0, 8, 'Stk', 1, 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdBasicProductionResults (ResultID, OrderID, ProductionDate, Quantity, Unit) VALUES (26500001, 26500001, '2019-06-03', 4, 'Stk')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdBasicProductionResultPos (OrderPosID, ResultID, ProductID, Quantity, Unit) VALUES (26500001, 26500001, 26500002, 4, 'Stk'),
+  (26500002, 26500001, 26500003, 16, 'Stk') ON CONFLICT DO NOTHING;
 INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc) VALUES (1, 'Bestellung'), (3, 'Lieferung') ON CONFLICT DO NOTHING;
 -- 128 PurchaseHistory SerialNumbers: the type initials its card shows for a purchase order
 ALTER TABLE tdPurchaseOrderTypes ADD COLUMN IF NOT EXISTS TypeInitials varchar(10);
@@ -3323,6 +3373,15 @@ CREATE TABLE IF NOT EXISTS tdInventoryPosSerialNumbers (PosID integer, PosVarian
   BalanceSystem numeric(19,4));
 ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS Unit integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DeleteUnUsed smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsClosed smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CloseUser varchar(50), ADD COLUMN IF NOT EXISTS CloseDate timestamp;
+-- 138 inventory reports: an inventory's division and memo, a position's count date and counter
+ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS DivisionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Memo text;
+ALTER TABLE tdInventoryPos ADD COLUMN IF NOT EXISTS CountDate timestamp, ADD COLUMN IF NOT EXISTS CountUser varchar(50);
+INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID) VALUES (26500001, 'Lager 26b', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdInventory (InventoryID, InventoryDesc, CountDate, WarehouseID, DivisionID, Memo, IsClosed, CloseDate) VALUES
+  (26500001, 'Inventur 26b', '2019-12-30', 26500001, 1, 'Jahresinventur 26b', -1, '2019-12-31') ON CONFLICT DO NOTHING;
+INSERT INTO tdInventoryPos (PosID, InventoryID, InventoryPosID, ProductID, WarehouseID, BalanceSystem, BalanceCount, Unit, PriceOpen, PriceClose,
+  CountDate, CountUser) VALUES (26500001, 26500001, 1, 26500002, 26500001, 10, 8, 'Stk', 2.5, 2.5, '2019-12-30', 'ADM'),
+  (26500002, 26500001, 2, 26500003, 26500001, 4, 4, 'Stk', 1, 1, '2019-12-30', 'ADM') ON CONFLICT DO NOTHING;
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS StockWithDrawalType integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdStockSessions (SessionID integer PRIMARY KEY, SessionDesc varchar(100), EditDate timestamp, MovementDate timestamp,
   MovementType integer NOT NULL DEFAULT 0, Processmode integer NOT NULL DEFAULT 0, UserName varchar(50), DivisionNr integer NOT NULL DEFAULT 0, ReadOnly smallint NOT NULL DEFAULT 0);
@@ -4392,6 +4451,15 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
   ('ManufacturingComponents', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'Components', 'dorrador.BusinessTasks.Reporting.Manufacturing.Components'),
   ('WorkProcessResources', 'dorrador.BusinessTasks.Reporting.Manufacturing', 'WorkProcessResources', 'dorrador.BusinessTasks.Reporting.Manufacturing.WorkProcessResources')
 ON CONFLICT DO NOTHING;
+-- Work processes 26b with their resources; the first is a position of component 26b.
+INSERT INTO tdWorkProcesses (WorkProcessID, WorkProcessNumber, Name1) VALUES (26500001, 'AG-26b1', 'Fräsen 26b'), (26500002, 'AG-26b2', 'Bohren 26b')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdResources (ResourceID, ResourceDesc) VALUES (26500001, 'Fräse 26b'), (26500002, 'Bohrer 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkProcessResources (WorkProcessID, ResourceID, Quantity)
+  SELECT w, r, 1 FROM (VALUES (26500001, 26500001), (26500002, 26500001), (26500002, 26500002)) v(w, r)
+  WHERE NOT EXISTS (SELECT 1 FROM tdWorkProcessResources WHERE WorkProcessID=26500001);
+INSERT INTO tdComponents (ComponentID, DescriptionText) VALUES (26500001, 'Stückliste 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentID) VALUES (26500001, 3, 26500001, 26500001) ON CONFLICT DO NOTHING;
 ALTER TABLE tdComponentPosTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(100);
 INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (9421, 'PA-9421', 9381, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
 INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,
@@ -4742,7 +4810,7 @@ CREATE TABLE IF NOT EXISTS tdPOSOpenItemPayments (OpenItemID integer NOT NULL, P
   PaymentDate timestamp, AmountPayed numeric(19,4) NOT NULL DEFAULT 0, CurrUnit varchar(10), PaymentConditionID integer,
   EmployeeID integer, IsPaymentComplete smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPOSClose (CloseID integer PRIMARY KEY, PointOfSaleID integer NOT NULL DEFAULT 0, CloseDate timestamp,
-  EmployeeID integer);
+  EmployeeID integer, CloseNumber integer);
 CREATE TABLE IF NOT EXISTS tdPOSCloseSalesOrders (CloseID integer NOT NULL, OrderID integer NOT NULL);
 INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
   ('POSClose', 'dorrador.BusinessTasks.Sales.POS', 'ClosePOSReport', 'dorrador.BusinessTasks.Sales.POS.ClosePOSReport'),
@@ -4812,7 +4880,8 @@ INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUE
 -- (its web row, name, stock notice, price) and product 1401 of group WS14 in shop 14.
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS MatchcodeAdd varchar(50),
-  ADD COLUMN IF NOT EXISTS StockNotification numeric(19,4) NOT NULL DEFAULT 0;
+  ADD COLUMN IF NOT EXISTS StockNotification numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS StockNotificationMax numeric(19,4) NOT NULL DEFAULT 0;
 ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS NoPriceText varchar(255),
   ADD COLUMN IF NOT EXISTS OnlyB2B smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS HotTopic smallint NOT NULL DEFAULT 0;
 INSERT INTO tdProducts (ProductID, ProductNumber, ProductGroup, Name1, BaseUnit, ProductType, Taxation) VALUES
@@ -5083,7 +5152,8 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
 -- their states), the serial/charge links between orders, its work plan with positions and times.
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionTimes (OrderPosTimeID integer PRIMARY KEY, ProductionOrderPosID integer NOT NULL DEFAULT 0,
   BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0, TimeValue numeric(19,4) NOT NULL DEFAULT 0, WagePerTime numeric(19,4) NOT NULL DEFAULT 0,
-  WageTimeUnit varchar(20), CostTypeID integer NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0, IsResourceTime smallint NOT NULL DEFAULT 0);
+  WageTimeUnit varchar(20), CostTypeID integer NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0, IsResourceTime smallint NOT NULL DEFAULT 0,
+  TimeTypeID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionCosts (OrderPosCostID integer PRIMARY KEY, ProductionOrderPosID integer NOT NULL DEFAULT 0,
   CostTypeID integer NOT NULL DEFAULT 0, CostValue numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateTimes (POPosStateTimeID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
@@ -5109,7 +5179,7 @@ CREATE TABLE IF NOT EXISTS tdProductionProposalStates (ProposalID integer NOT NU
 INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, IsPosState, IsConfirm) VALUES (9385, 'Material bestätigt', 3, 2, -1, -1) ON CONFLICT DO NOTHING;
 -- The plan costs of an order: material 9382 costs 2.50 a piece (cost type 9381, per unit).
 CREATE TABLE IF NOT EXISTS tdCostTypes (CostTypeID integer PRIMARY KEY, CostTypeDesc varchar(100), IsFixedAll smallint NOT NULL DEFAULT 0,
-  IsFixedPerProcess smallint NOT NULL DEFAULT 0, IsCostPerUnit smallint NOT NULL DEFAULT 0);
+  IsFixedPerProcess smallint NOT NULL DEFAULT 0, IsCostPerUnit smallint NOT NULL DEFAULT 0, CostDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdProductCostTypes (ProductID integer, CostTypeID integer, CostValue numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ProductID, CostTypeID));
 CREATE TABLE IF NOT EXISTS tdCalculationCostTypeDefaults (CostTypeID integer PRIMARY KEY, ValuationID integer NOT NULL DEFAULT 0, UseProductionPos smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderCosts (ProductionCostID integer PRIMARY KEY, RecordTypeID integer NOT NULL DEFAULT 0, ProductionOrderID integer,
@@ -5393,6 +5463,30 @@ INSERT INTO tdPurchaseOrderTaxes (OrderID, TaxKey, TaxRate, TaxBase, TaxValue) S
   WHERE NOT EXISTS (SELECT 1 FROM tdPurchaseOrderTaxes WHERE OrderID = 2600052);
 
 -- ---------------------------------------------------------------------------------------------
+-- 040 BusinessTasks.Reporting.CMS: the visitors' click log of the CMS sites and groups (the
+-- entity a site or group logs its value as), the forum groups, topics and entries
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdCMSSites ADD COLUMN IF NOT EXISTS Logtype varchar(50);
+ALTER TABLE tdCMSSiteGroups ADD COLUMN IF NOT EXISTS Logtype varchar(50);
+CREATE TABLE IF NOT EXISTS tdCMSLog (LogID serial PRIMARY KEY, ClientID varchar(50), ClickTime timestamp, SiteID integer, GroupID integer,
+  LogValue varchar(50), RemoteIP varchar(50), HostName varchar(255), CultureName varchar(20), UserAgent varchar(500));
+CREATE TABLE IF NOT EXISTS tdCMSForumGroups (ForumGroupID integer PRIMARY KEY, ForumGroupDesc varchar(255), ForumGroupTree varchar(255),
+  ForumGroupOwner varchar(50));
+CREATE TABLE IF NOT EXISTS tdCMSForumTopics (ForumTopicID integer PRIMARY KEY, ForumGroupID integer NOT NULL DEFAULT 0, ForumTopicDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSForumEntries (ForumEntryID integer PRIMARY KEY, ForumTopicID integer NOT NULL DEFAULT 0, AddressID integer,
+  ContactID integer, EntryName varchar(255), EntryContent text, EntryPublish smallint NOT NULL DEFAULT 0, CreationDate timestamp, IP varchar(50));
+INSERT INTO tdCMSSiteGroups (SiteGroupID, SiteGroupDesc, SiteGroupTree) VALUES (26500001, 'Gruppe 26b', '1.26500001.') ON CONFLICT DO NOTHING;
+INSERT INTO tdCMSLog (LogID, ClientID, ClickTime, SiteID, GroupID, RemoteIP) VALUES (26500001, 'C26b', '2019-07-01 10:00', 1, 26500001, '10.0.0.1'),
+  (26500002, 'C26b', '2019-07-02 09:00', 2, 26500001, '10.0.0.2'), (26500003, 'X26b', '2019-07-01 11:00', 1, 1, '10.0.0.3') ON CONFLICT DO NOTHING;
+INSERT INTO tdCMSForumGroups (ForumGroupID, ForumGroupDesc, ForumGroupTree, ForumGroupOwner) VALUES (26500001, 'Forum 26b', '26500001.', 'ADM'),
+  (26500002, 'Unterforum 26b', '26500001.26500002.', 'ADM') ON CONFLICT DO NOTHING;
+INSERT INTO tdCMSForumTopics (ForumTopicID, ForumGroupID, ForumTopicDesc) VALUES (26500001, 26500001, 'Thema 26b'), (26500002, 26500002, 'Frage 26b')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdCMSForumEntries (ForumEntryID, ForumTopicID, EntryName, EntryContent, EntryPublish, CreationDate) VALUES
+  (26500001, 26500001, 'Beitrag 26b1', 'Text', -1, '2019-07-01'), (26500002, 26500002, 'Beitrag 26b2', 'Text', 0, '2019-07-02')
+  ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
 -- 122 BusinessTasks.Reporting.BaseLists (and 108's optional entity fields): product sets and
 -- their parts, customers' product variants, document catalogs, EU VAT number checks with their
 -- error codes, business partners' tax kinds, industry sectors, product relation usages
@@ -5403,12 +5497,31 @@ CREATE TABLE IF NOT EXISTS tdProductCustomerVariants (CustomerID integer, Varian
 CREATE TABLE IF NOT EXISTS tdDocumentCatalogs (CatalogID integer PRIMARY KEY, CatalogDesc varchar(255), CatalogTree varchar(255));
 CREATE TABLE IF NOT EXISTS tdDocumentCatalogDocuments (CatalogID integer, DocumentID integer);
 CREATE TABLE IF NOT EXISTS tdEUVATCheck (CustomerID integer, SupplierID integer, EUVATNumber varchar(50), TaxEUCountry varchar(10), EUVATErrorCode integer,
-  EUVATCheckDate timestamp, EUVATValidFrom timestamp, EUVATValidTill timestamp, EUVATResultName varchar(10));
+  EUVATCheckDate timestamp, EUVATValidFrom timestamp, EUVATValidTill timestamp, EUVATResultName varchar(10), EUVATResultCity varchar(10),
+  EUVATResultPostalCode varchar(10), EUVATResultStreet varchar(10), ConfirmationRefusedBy varchar(100));
 CREATE TABLE IF NOT EXISTS tdEUVATErrorCode (CodeID integer PRIMARY KEY, Description varchar(255));
 CREATE TABLE IF NOT EXISTS tdTaxBusinessPartners (TaxID integer PRIMARY KEY, TaxDesc varchar(100), SalesTax smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdIndustrySectorGroups (IndustryGroupName varchar(50) PRIMARY KEY, IndustryGroupDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdIndustrySectors (SectorID integer PRIMARY KEY, SectorName varchar(100), GroupName varchar(50));
 CREATE TABLE IF NOT EXISTS tdProductUsages (ProductUsageID integer PRIMARY KEY, ProductUsageDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdMarketingAttributes (AttributeName varchar(50) PRIMARY KEY, AttributeDesc varchar(100));
+INSERT INTO tdMarketingAttributes (AttributeName, AttributeDesc) VALUES ('M26b', 'Stammkunde 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdIndustrySectorGroups (IndustryGroupName, IndustryGroupDesc) VALUES ('G26b', 'Handwerk 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdIndustrySectors (SectorID, SectorName, GroupName) VALUES (26500001, 'Tischler 26b', 'G26b'), (26500002, 'Maler 26b', 'G26b')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, MarketingAttribute) VALUES (26500001, 'A-26b1', 'Holz 26b', 'M26b'),
+  (26500002, 'A-26b2', 'Farbe 26b', NULL) ON CONFLICT DO NOTHING;
+INSERT INTO tdAddressSectors (AddressID, IndustrySectorID) VALUES (26500001, 26500001), (26500002, 26500002) ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, ProductType) VALUES (26500004, 'P-26b4', 'Baugruppe 26b', 2601) ON CONFLICT DO NOTHING;
+INSERT INTO tdDimensionValues (ValueID, ValueDesc) VALUES (26500001, 'A 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponents (ComponentID, DescriptionText, ProductID, VersionID, Status, DrawingNumber, ChangeReason) VALUES
+  (26500002, 'Entwurf 26b', 26500004, 26500001, 0, 'Z-26b1', 'neu'), (26500003, 'Serie 26b', 26500004, 26500001, 1, 'Z-26b2', 'frei')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdCustomers (CustomerID, CustomerNumber, EUVATNumber, Division) VALUES (26500001, 'K-26b1', 'AT26500001', 0),
+  (26500002, 'K-26b2', 'DE26500002', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdEUVATErrorCode (CodeID, Description) VALUES (26500001, 'Fehler 26b') ON CONFLICT DO NOTHING;
+INSERT INTO tdEUVATCheck (CustomerID, EUVATNumber, TaxEUCountry, EUVATErrorCode, EUVATCheckDate, EUVATResultName, EUVATResultCity)
+  SELECT 26500001, 'AT26500001', 'AT', 26500001, '2019-05-02', 'A', 'B' WHERE NOT EXISTS (SELECT 1 FROM tdEUVATCheck WHERE CustomerID=26500001);
 
 -- ---------------------------------------------------------------------------------------------
 -- 118 BusinessTasks.PrintServices: which forms print for a document (gsGetFormsToPrint): per
