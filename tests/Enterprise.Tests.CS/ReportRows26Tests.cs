@@ -8,7 +8,6 @@ using Xunit;
 
 // Issue 26: report rows of tsReportingPage run as the report viewer runs them (caption, header,
 // page count, first page, footers) on the 2019 data of db/schema.sql's section "130 ... 039".
-[Collection("PurchaseStatistics")]
 public class ReportRows26Tests
 {
     const string Year2019 = "<cboCompareValues>0</cboCompareValues><cboYear>2019</cboYear><cboPeriodFrom>2019001</cboPeriodFrom><cboPeriodTo>2019012</cboPeriodTo>";

@@ -15,7 +15,6 @@ using Xunit;
 // list (server process), 149's taking over of the counts, 074's warehouse structure and 151's
 // delete of its locations (EntityDelete row), 016's purchase statistics reorganisation, 088's
 // attribute events (their tsSysEvents rows) and 013's variant stock dialog.
-[Collection("PurchaseStatistics")] // its purchase-statistics rows would show in ReportRows26Tests' reports when run beside them
 public class StockJobsTests
 {
     static void mRunProcess(ClientInfo oClientInfo, string sProcess, string sParams)
