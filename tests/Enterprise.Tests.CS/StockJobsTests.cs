@@ -154,11 +154,20 @@ public class StockJobsTests
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdStatPurchaseDetail (StatID, PurchasePeriod, SupplierID, SupplierGroup, Turnover, Quantity) VALUES "
             + "(2700001, 2023012, 2700001, 'Alt27', 100, 1), (2700002, 2024002, 2700001, 'Alt27', 200, 2), (2700003, 2024002, 2700002, 'Alt27', 50, 5)");
 
-        Assert.True(ReorgStat.gbReorgPurchaseStat(oClientInfo, 2024001, true, false, false), oClientInfo.oErrors.sErrText());
-        Assert.Equal("Alt27", DataMethods.gsGetDBValue(oClientInfo, "SupplierGroup", "tdStatPurchaseDetail", "StatID=2700001"));
-        Assert.Equal("Teile27", DataMethods.gsGetDBValue(oClientInfo, "SupplierGroup", "tdStatPurchaseDetail", "StatID=2700003"));
-        Assert.Equal(250m, DataMethods.gcGetDBValue(oClientInfo, "Turnover", "tdStatPurchaseSupplierGroups", "SupplierGroup='Teile27' AND PurchasePeriod=2024002", 0m));
-        Assert.Equal(7m, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdStatPurchaseSupplierGroups", "SupplierGroup='Teile27' AND PurchasePeriod=2024002", 0m));
+        try
+        {
+            Assert.True(ReorgStat.gbReorgPurchaseStat(oClientInfo, 2024001, true, false, false), oClientInfo.oErrors.sErrText());
+            Assert.Equal("Alt27", DataMethods.gsGetDBValue(oClientInfo, "SupplierGroup", "tdStatPurchaseDetail", "StatID=2700001"));
+            Assert.Equal("Teile27", DataMethods.gsGetDBValue(oClientInfo, "SupplierGroup", "tdStatPurchaseDetail", "StatID=2700003"));
+            Assert.Equal(250m, DataMethods.gcGetDBValue(oClientInfo, "Turnover", "tdStatPurchaseSupplierGroups", "SupplierGroup='Teile27' AND PurchasePeriod=2024002", 0m));
+            Assert.Equal(7m, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdStatPurchaseSupplierGroups", "SupplierGroup='Teile27' AND PurchasePeriod=2024002", 0m));
+        }
+        finally
+        {
+            // The dateless rows would join the day report of every other purchase-statistics test.
+            DataMethods2.glDBDelete(oClientInfo, "tdStatPurchaseDetail", "StatID BETWEEN 2700001 AND 2700009");
+            ReorgStat.gbReorgPurchaseStat(oClientInfo, 2024001, true, false, false);
+        }
     }
 
     [Fact]
