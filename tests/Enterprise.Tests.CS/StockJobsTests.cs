@@ -164,8 +164,9 @@ public class StockJobsTests
         }
         finally
         {
-            // Its undated rows would join the purchase statistics' day report of other tests.
+            // The dateless rows would join the day report of every other purchase-statistics test.
             DataMethods2.glDBDelete(oClientInfo, "tdStatPurchaseDetail", "StatID BETWEEN 2700001 AND 2700009");
+            ReorgStat.gbReorgPurchaseStat(oClientInfo, 2024001, true, false, false);
         }
     }
 
