@@ -12,7 +12,8 @@ public class ReportRows26Tests
 {
     const string Year2019 = "<cboCompareValues>0</cboCompareValues><cboYear>2019</cboYear><cboPeriodFrom>2019001</cboPeriodFrom><cboPeriodTo>2019012</cboPeriodTo>";
 
-    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog)
+    // The viewer's order of calls on a report row; ReportRows26bTests runs its rows through it too.
+    internal static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog)
     {
         IRptInterface oRpt = goReport(oClientInfo, sReport);
         string sParams = "<DlgParams><REPORT>" + sReport + "</REPORT>" + sDialog + "</DlgParams>";

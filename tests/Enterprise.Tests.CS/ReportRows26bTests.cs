@@ -8,18 +8,7 @@ using Xunit;
 // them (caption, header, page count, first page, footers) on the "26b" data of db/schema.sql.
 public class ReportRows26bTests
 {
-    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog)
-    {
-        IRptInterface oRpt = goReport(oClientInfo, sReport);
-        string sParams = "<DlgParams><REPORT>" + sReport + "</REPORT>" + sDialog + "</DlgParams>";
-        string sInfo = "", sRepeat = "";
-        Assert.NotNull(oRpt.gsGetRptCaption(oClientInfo, sParams));
-        Assert.NotNull(oRpt.goGetRptHeader(oClientInfo, sParams));
-        Assert.True(oRpt.glGetRptPageCount(oClientInfo, sParams, ref sInfo) >= 1, sReport);
-        Recordset rs = oRpt.grsGetRptBody(oClientInfo, sParams, 1);
-        oRpt.goGetRptFooter(oClientInfo, sParams, ref sRepeat);
-        return rs;
-    }
+    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRows26Tests.mrsRun(oClientInfo, sReport, sDialog);
 
     static string[] masColumnWhere(Recordset rs, string sField, string sKeyField, string sKey)
     {
