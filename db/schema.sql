@@ -3250,7 +3250,7 @@ INSERT INTO tdOrderNumberRanges (NumberRange, NumberInitials, DelimiterChar) VAL
   ('SalesDelivery', 'LS', '-'), ('SalesInvoice', 'RE', '-') ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdSalesOrders (OrderID integer PRIMARY KEY, TourID integer, SalesDistrictID integer, OrderTypeInitials varchar(10),
   CustomerGroup varchar(50), ProspectID integer NOT NULL DEFAULT 0, CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0,
-  Country varchar(10), OrderSource integer NOT NULL DEFAULT 0, ValidTo timestamp);
+  Country varchar(10), OrderSource varchar(50), ValidTo timestamp, Street varchar(100), PostalCode varchar(20), City varchar(100));
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS OrderNumber varchar(50), ADD COLUMN IF NOT EXISTS OrderType integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CustomerNumber varchar(50), ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS Name1 varchar(255),
@@ -5371,6 +5371,19 @@ CREATE OR REPLACE FUNCTION spwfStatPurchaseReorg(lStartPeriod integer) RETURNS v
   INSERT INTO tdStatPurchaseSupplierGroups (SupplierGroup, PurchasePeriod, DivisionNr, Quantity, Turnover) SELECT SupplierGroup, PurchasePeriod, DivisionNr,
     SUM(Quantity), SUM(Turnover) FROM tdStatPurchaseDetail WHERE PurchasePeriod >= lStartPeriod GROUP BY SupplierGroup, PurchasePeriod, DivisionNr;
 $$;
+-- 016 ReorgStat's sales run: all sales totals (customers, products, representatives and their
+-- groups) rebuilt from the details from a start period.
+CREATE OR REPLACE FUNCTION spwfStatSalesReorg(lStartPeriod integer) RETURNS void LANGUAGE plpgsql AS $$
+DECLARE t text[]; BEGIN
+  FOREACH t SLICE 1 IN ARRAY ARRAY[['tdStatSalesCustomers', 'CustomerID'], ['tdStatSalesCustomerGroups', 'CustomerGroup'],
+    ['tdStatSalesProducts', 'ProductID'], ['tdStatSalesProductGroups', 'ProductGroup'], ['tdStatSalesRepresentatives', 'RepresentativeID'],
+    ['tdStatSalesRepresentativeGroups', 'RepresentativeGroup']] LOOP
+    EXECUTE format('DELETE FROM %s WHERE SalesPeriod >= $1', t[1]) USING lStartPeriod;
+    EXECUTE format('INSERT INTO %1$s (%2$s, SalesPeriod, DivisionNr, CombinationsMark, Quantity, Turnover, Revenue) SELECT %2$s, SalesPeriod, DivisionNr,
+      CombinationsMark, SUM(Quantity), SUM(Turnover), SUM(Revenue) FROM tdStatSalesDetail WHERE SalesPeriod >= $1
+      GROUP BY %2$s, SalesPeriod, DivisionNr, CombinationsMark', t[1], t[2]) USING lStartPeriod;
+  END LOOP;
+END $$;
 -- Report data of the year 2019 (issue 26's tests): products 2600011/2600012 of group G26, bought from
 -- suppliers 2600001/2600002 (group L26) and sold to customers 12211/12212; the first sales
 -- position was delivered in two colour variants.
@@ -5698,6 +5711,8 @@ CREATE TABLE IF NOT EXISTS tdCommissions (CommissionGroup varchar(50), CustomerG
 CREATE TABLE IF NOT EXISTS tdCommissionPaymentBatches (BatchID integer PRIMARY KEY, BatchDesc varchar(255), BatchDate timestamp);
 CREATE TABLE IF NOT EXISTS tdCommissionPayments (BatchID integer, CommissionID integer, CommissionFactor numeric(19,4) NOT NULL DEFAULT 0,
   CommissionValue numeric(19,4) NOT NULL DEFAULT 0, PaymentDate timestamp, PaymentValue numeric(19,4) NOT NULL DEFAULT 0);
+-- 133: the sources a sales order came from (tdSalesOrders.OrderSource), shown in the maturity list.
+CREATE TABLE IF NOT EXISTS tdSalesOrderSources (SourceName varchar(50) PRIMARY KEY, SourceDesc varchar(255));
 -- 070's report field types that no row named: pictures of an address and a product, a horizontal
 -- rule, the dialog and a parameter of a data source.
 INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES

@@ -214,7 +214,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 }
             }
 
-            sBodySQLStatement = "SELECT tdStatSalesDetail.ProductID AS EntityProducts, MIN(ProductNumber), MIN(Matchcode), " +
+            sBodySQLStatement = "SELECT tdStatSalesDetail.ProductID AS EntityProducts, MIN(ProductNumber) AS ProductNumber, MIN(Matchcode), " +
                         " MIN(tdProducts.Name1) , MIN(tdProducts.Name2), " +
                         " MIN(tdProducts.ManufacturerNumber) , tdProducts.EANNumber,tdProducts.DutyRateNumber,tdProducts.OriginCountry AS EntityCountries, tdCountries.CountryDesc, " +
                         " tdProducts.BaseUnit " + sExtendedFields + " " + sAttrFields + " " +
