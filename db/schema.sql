@@ -5348,7 +5348,7 @@ CREATE OR REPLACE VIEW vwStatSalesVariants AS SELECT d.SalesPeriod, d.DivisionNr
   CASE WHEN v.VariantID IS NULL OR d.Quantity = 0 THEN d.Turnover ELSE d.Turnover * v.Quantity / d.Quantity END AS Turnover,
   CASE WHEN v.VariantID IS NULL OR d.Quantity = 0 THEN d.Revenue ELSE d.Revenue * v.Quantity / d.Quantity END AS Revenue
   FROM tdStatSalesDetail d LEFT JOIN tdSalesOrderPosVariants v ON v.OrderPosID = d.OrderPosID LEFT JOIN tdProductVariants pv ON pv.VariantID = v.VariantID;
-CREATE TABLE IF NOT EXISTS tdBudgetSalesProductGroups (ProductGroup varchar(100), DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
+CREATE TABLE IF NOT EXISTS tdBudgetSalesProductGroups (ProductGroup varchar(100), DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer, CombinationsMark smallint NOT NULL DEFAULT 0,
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdBudgetSalesCustomerGroups (CustomerGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);

@@ -1,0 +1,145 @@
+using static TestSession;
+using dorrador.BusinessTasks.Base.DataReorg;
+using dorrador.Sys.Data;
+using Xunit;
+
+// Issue 26 (parts 132-136): the sales report rows of tsReportingPage run as the report viewer runs
+// them (ReportRows26Tests.mrsRun) with their dialogs' values, on data of the year 2036 made here
+// (records 26050001 ff.), which is taken away again at the end.
+public class ReportRows26Sales132To136Tests
+{
+    const string Period2036 = "<cboPeriodFrom>2036001</cboPeriodFrom><cboPeriodTo>2036012</cboPeriodTo><cboCurrency>EUR</cboCurrency>";
+    const string Year2036 = "<cboCompareValues>0</cboCompareValues><cboYear>2036</cboYear><cboCurrency>EUR</cboCurrency>";
+
+    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRows26Tests.mrsRun(oClientInfo, sReport, sDialog);
+
+    static string[] masColumnWhere(Recordset rs, string sField, string sKeyField, string sKey)
+    {
+        var a = new System.Collections.Generic.List<string>();
+        for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) if (rs[sKeyField].sValue == sKey) a.Add(rs[sField].sValue);
+        return a.ToArray();
+    }
+
+    static void mExecute(ClientInfo oClientInfo, params string[] asSql)
+    {
+        foreach (string sSql in asSql) Assert.True(DataMethods2.glDBExecute(oClientInfo, sSql) >= 0, sSql + oClientInfo.oErrors.sErrText());
+    }
+
+    // Sales statistics of 2036: customers A (group KG2605A) and B (KG2605B), products 1 and 2 of
+    // group PG2605 (1 in catalog KAT2605, sold in the variants green 2 and yellow 3), a set part
+    // (CombinationsMark 2) that only the split-sets option counts for the products; the totals are
+    // built by 016's reorganisation.
+    static void mMakeSalesStat(ClientInfo oClientInfo)
+    {
+        mRemoveSalesStat(oClientInfo);
+        mExecute(oClientInfo,
+            "INSERT INTO tdPeriods (Period, PeriodDesc) SELECT 2036000 + m, 'Periode ' || m FROM generate_series(1, 12) m ON CONFLICT DO NOTHING",
+            "INSERT INTO tdCustomerGroups (CustomerGroupName, CustomerGroupTree, CustomerGroupDesc) VALUES ('KG2605A', '2605A', 'Kunden 2605 A'), ('KG2605B', '2605B', 'Kunden 2605 B') ON CONFLICT DO NOTHING",
+            "INSERT INTO tdProductGroups (ProductGroupName, ProductGroupTree, ProductGroupDesc) VALUES ('PG2605', '2605', 'Gruppe 2605') ON CONFLICT DO NOTHING",
+            "INSERT INTO tdAddresses (AddressID, Matchcode, Name1, City) VALUES (26050001, 'Kunde 2605 A', 'Kunde A GmbH', 'Lübeck'), (26050002, 'Kunde 2605 B', 'Kunde B KG', 'Rostock') ON CONFLICT DO NOTHING",
+            "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID, CustomerGroup) VALUES (26050001, 'K-2605-1', 26050001, 'KG2605A'), (26050002, 'K-2605-2', 26050002, 'KG2605B') ON CONFLICT DO NOTHING",
+            "INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, Name1, ProductGroup, BaseUnit) VALUES (26050011, 'P-2605-1', 'Lampe', 'Lampe', 'PG2605', 'Stk'), (26050012, 'P-2605-2', 'Schirm', 'Schirm', 'PG2605', 'Stk') ON CONFLICT DO NOTHING",
+            "INSERT INTO tdProductVariants (VariantID, ProductID, VariantDesc) VALUES (26050021, 26050011, 'grün'), (26050022, 26050011, 'gelb') ON CONFLICT DO NOTHING",
+            "INSERT INTO tdSalesOrderPosVariants (OrderPosID, VariantID, Quantity) VALUES (26050101, 26050021, 2), (26050101, 26050022, 3)",
+            "INSERT INTO tdProductCatalogs (CatalogID, CatalogName, CatalogDesc, CatalogTree) VALUES (26050031, 'KAT2605', 'Katalog 2605', '2605.') ON CONFLICT DO NOTHING",
+            "INSERT INTO tdProductCatalogProducts (CatalogID, ProductID) VALUES (26050031, 26050011)",
+            "INSERT INTO tdBudgetSalesProductGroups (ProductGroup, SalesPeriod, TurnoverBudget, QuantityBudget, RevenueBudget) VALUES ('PG2605', 2036001, 100, 10, 25)",
+            "INSERT INTO tdStatSalesDetail (StatID, OrderPosID, SalesDate, SalesPeriod, CustomerID, ProductID, CombinationsMark, Quantity, Turnover, Revenue) VALUES " +
+            "(26050001, 26050101, '2036-01-10', 2036001, 26050001, 26050011, 0, 5, 50, 20), (26050002, 26050102, '2036-01-20', 2036001, 26050002, 26050012, 0, 2, 80, 10), " +
+            "(26050003, 26050103, '2036-03-05', 2036003, 26050001, 26050012, 0, 1, 40, 5), (26050004, 26050104, '2036-03-06', 2036003, 26050002, 26050011, 2, 10, 0, 0)");
+        Assert.True(ReorgStat.gbReorgSalesStat(oClientInfo, 2036001, true, true, true), oClientInfo.oErrors.sErrText());
+    }
+
+    static void mRemoveSalesStat(ClientInfo oClientInfo)
+    {
+        mExecute(oClientInfo, "DELETE FROM tdStatSalesDetail WHERE StatID BETWEEN 26050001 AND 26050099",
+            "DELETE FROM tdSalesOrderPosVariants WHERE OrderPosID BETWEEN 26050101 AND 26050199",
+            "DELETE FROM tdProductCatalogProducts WHERE CatalogID = 26050031", "DELETE FROM tdBudgetSalesProductGroups WHERE ProductGroup = 'PG2605'");
+        Assert.True(ReorgStat.gbReorgSalesStat(oClientInfo, 2036001, false, true, false), oClientInfo.oErrors.sErrText());
+    }
+
+    // 136: the period reports of a customer group, a customer, a product group, a product and the
+    // division; the product group compared with its budget; the product totals with the set parts.
+    [Fact]
+    public void SalesStatisticsPerPeriodAndAgainstTheBudget()
+    {
+        var oClientInfo = goSession();
+        mMakeSalesStat(oClientInfo);
+        try
+        {
+            var rs = mrsRun(oClientInfo, "TurnoverCustGrPer", Year2036 + "<cboCustomerGroup>KG2605A</cboCustomerGroup>");
+            Assert.Equal(new[] { "50" }, masColumnWhere(rs, "SumTurnover", "Period", "2036001"));
+            Assert.Equal(new[] { "40" }, masColumnWhere(rs, "SumTurnover", "Period", "2036003"));
+            rs = mrsRun(oClientInfo, "TurnoverCustPer", Year2036 + "<txtCustomer>26050002</txtCustomer>");
+            Assert.Equal(new[] { "80" }, masColumnWhere(rs, "SumTurnover", "Period", "2036001"));
+            Assert.Equal(new[] { "10" }, masColumnWhere(rs, "SumQuantity", "Period", "2036003"));
+            rs = mrsRun(oClientInfo, "TurnoverProdGrPer", Year2036 + "<cboProductGroup>PG2605</cboProductGroup>");
+            Assert.Equal(new[] { "130" }, masColumnWhere(rs, "SumTurnover", "Period", "2036001"));
+            Assert.Equal(new[] { "1" }, masColumnWhere(rs, "SumQuantity", "Period", "2036003"));
+            rs = mrsRun(oClientInfo, "TurnoverProdPer", Year2036 + "<txtProduct>26050011</txtProduct>");
+            Assert.Equal(new[] { "5" }, masColumnWhere(rs, "SumQuantity", "Period", "2036001"));
+            Assert.Equal(new[] { "" }, masColumnWhere(rs, "SumQuantity", "Period", "2036003"));
+            rs = mrsRun(oClientInfo, "TurnoverDivPer", Year2036 + "<txtDivision>1</txtDivision>");
+            Assert.Equal(new[] { "40" }, masColumnWhere(rs, "SumTurnover", "Period", "2036003"));
+            rs = mrsRun(oClientInfo, "TurnoverProdGr", Period2036 + "<cboCompareValues>2</cboCompareValues><cboCompareMode>1</cboCompareMode>" +
+                "<cboComparePeriodFrom>2036001</cboComparePeriodFrom><cboComparePeriodTo>2036012</cboComparePeriodTo><cboOrder>p.ProductGroupName</cboOrder>");
+            Assert.Equal(new[] { "170" }, masColumnWhere(rs, "SumTurnover", "ProductGroupName", "PG2605"));
+            Assert.Equal(new[] { "100" }, masColumnWhere(rs, "SumTurnoverBudget", "ProductGroupName", "PG2605"));
+            Assert.Equal(new[] { "170" }, masColumnWhere(rs, "CompTurnover", "ProductGroupName", "PG2605"));
+            const string sProducts = "<cboCompareValues>0</cboCompareValues>" + Period2036 + "<cboProductGroup>PG2605</cboProductGroup><cboOrder>p.ProductNumber</cboOrder>";
+            Assert.Equal(new[] { "5", "3" }, gasColumn(mrsRun(oClientInfo, "TurnoverProducts", sProducts), "SumQuantity"));
+            Assert.Equal(new[] { "15", "3" }, gasColumn(mrsRun(oClientInfo, "TurnoverProducts", sProducts + "<chkSplitSets>1</chkSplitSets>"), "SumQuantity"));
+            rs = mrsRun(oClientInfo, "TurnoverDays", "<cboCompareValues>0</cboCompareValues><txtDateFrom>01.01.2036</txtDateFrom><txtDateTo>31.12.2036</txtDateTo><cboCurrency>EUR</cboCurrency><cboOrder>0</cboOrder>");
+            Assert.Equal(new[] { "50", "80", "40" }, gasColumn(rs, "DayValue"));
+            Assert.Equal(new[] { "50", "130", "170" }, gasColumn(rs, "SumYear"));
+        }
+        finally { mRemoveSalesStat(oClientInfo); }
+    }
+
+    // 136: customers with their products and product groups, products and product groups with
+    // their customers and customer groups, a catalog's customers, and the variants sold.
+    [Fact]
+    public void SalesStatisticsOfCustomersProductsCatalogsAndVariants()
+    {
+        var oClientInfo = goSession();
+        mMakeSalesStat(oClientInfo);
+        try
+        {
+            var rs = mrsRun(oClientInfo, "TurnoverCustomers", "<cboCompareValues>0</cboCompareValues>" + Period2036 + "<cboCustomerGroup>KG2605A</cboCustomerGroup><cboOrder>CustomerNumber</cboOrder>");
+            Assert.Equal(new[] { "K-2605-1" }, gasColumn(rs, "CustomerNumber"));
+            Assert.Equal(new[] { "90" }, gasColumn(rs, "SumTurnover"));
+            rs = mrsRun(oClientInfo, "TurnoverDetailCustProd", "<txtDateFrom>01.01.2036</txtDateFrom><txtDateTo>31.12.2036</txtDateTo><cboCurrency>EUR</cboCurrency>" +
+                "<cboCustomerGroup>KG2605A</cboCustomerGroup><cboOrder>CustomerNumber</cboOrder>");
+            Assert.Equal(new[] { "P-2605-1", "P-2605-2" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "50", "40" }, gasColumn(rs, "SumTurnover"));
+            const string sCustomerA = Period2036 + "<txtCustomer>26050001</txtCustomer>";
+            Assert.Equal(new[] { "26050011", "26050012" }, gasColumn(mrsRun(oClientInfo, "TurnoverCustProd", sCustomerA + "<cboOrder>MIN(ProductNumber)</cboOrder>"), "EntityProducts"));
+            rs = mrsRun(oClientInfo, "TurnoverCustProdSum", sCustomerA + "<cboPeriodSum>1</cboPeriodSum><chkShowTurnoverCol>1</chkShowTurnoverCol>");
+            Assert.Equal(new[] { "P-2605-1", "P-2605-2" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "90" }, gasColumn(mrsRun(oClientInfo, "TurnoverCustProdGr", sCustomerA), "SumTurnover"));
+            rs = mrsRun(oClientInfo, "TurnoverCustProdVariants", sCustomerA + "<cboOrder>p.ProductNumber, v1.VariantDesc</cboOrder>");
+            Assert.Equal(new[] { "gelb", "grün", "" }, gasColumn(rs, "VariantDesc"));
+            Assert.Equal(new[] { "30", "20", "40" }, gasColumn(rs, "SumTurnover"));
+            const string sGroupA = Period2036 + "<cboCustomerGroup>KG2605A</cboCustomerGroup>";
+            Assert.Equal(new[] { "50", "40" }, gasColumn(mrsRun(oClientInfo, "TurnoverCustGrProd", sGroupA), "SumTurnover"));
+            Assert.Equal(new[] { "90" }, gasColumn(mrsRun(oClientInfo, "TurnoverCustGrProdGr", sGroupA), "SumTurnover"));
+            const string sProduct2 = Period2036 + "<txtProduct>26050012</txtProduct>";
+            Assert.Equal(new[] { "26050001", "26050002" }, gasColumn(mrsRun(oClientInfo, "TurnoverProdCust", sProduct2), "EntityCustomers"));
+            Assert.Equal(new[] { "40", "80" }, gasColumn(mrsRun(oClientInfo, "TurnoverProdCustGr", sProduct2), "SumTurnover"));
+            const string sGroup = Period2036 + "<cboProductGroup>PG2605</cboProductGroup>";
+            Assert.Equal(new[] { "90", "80" }, gasColumn(mrsRun(oClientInfo, "TurnoverProdGrCust", sGroup), "SumTurnover"));
+            Assert.Equal(new[] { "KG2605A", "KG2605B" }, gasColumn(mrsRun(oClientInfo, "TurnoverProdGrCustGr", sGroup), "CustomerGroup"));
+            const string sCatalog = Period2036 + "<txtProductCatalog>26050031</txtProductCatalog>";
+            Assert.Equal(new[] { "26050001" }, gasColumn(mrsRun(oClientInfo, "TurnoverProdCatCust", sCatalog), "EntityCustomers"));
+            Assert.Equal(new[] { "50" }, gasColumn(mrsRun(oClientInfo, "TurnoverProdCatCustGr", sCatalog), "SumTurnover"));
+            const string sProduct1 = Period2036 + "<txtProduct>26050011</txtProduct>";
+            Assert.Equal(new[] { "K-2605-1" }, gasColumn(mrsRun(oClientInfo, "TurnoverProdVariantCust", sProduct1), "CustomerNumber"));
+            Assert.Equal(new[] { "KG2605A" }, gasColumn(mrsRun(oClientInfo, "TurnoverProdVariantCustGr", sProduct1), "CustomerGroup"));
+            Assert.Equal(new[] { "50" }, masColumnWhere(mrsRun(oClientInfo, "TurnoverProdVariantPer", Year2036 + "<txtProduct>26050011</txtProduct>"), "Turnover", "Period", "2036001"));
+            rs = mrsRun(oClientInfo, "TurnoverPeriodProdVariants", Year2036 + "<txtProduct>26050011</txtProduct>");
+            Assert.Equal(new[] { "gelb", "grün" }, gasColumn(rs, "VariantDesc"));
+            Assert.Equal(new[] { "12", "8" }, gasColumn(rs, "Revenue"));
+        }
+        finally { mRemoveSalesStat(oClientInfo); }
+    }
+}
