@@ -142,4 +142,65 @@ public class ReportRows26Sales132To136Tests
         }
         finally { mRemoveSalesStat(oClientInfo); }
     }
+
+    // 132 sales basics: the ABC classes of customers, products and suppliers with their turnover,
+    // the group discounts of customers, a discount matrix by product and by customer price group,
+    // a price list's prices and the lists themselves (action list, inactive, decimals as the
+    // currency), and the commission rates of a commission group.
+    [Fact]
+    public void SalesBasicsListABCClassesDiscountsPricesAndCommissions()
+    {
+        var oClientInfo = goSession();
+        mMakeSalesStat(oClientInfo);
+        try
+        {
+            mExecute(oClientInfo,
+                "UPDATE tdCustomers SET ABCCategory = CASE CustomerID WHEN 26050001 THEN 'A' ELSE 'B' END WHERE CustomerID IN (26050001, 26050002)",
+                "UPDATE tdProducts SET ABCCategory = 'A' WHERE ProductID IN (26050011, 26050012)",
+                "INSERT INTO tdStatPurchaseSuppliers (SupplierID, PurchasePeriod, Quantity, Turnover) VALUES (2600001, 2036002, 1, 15), (2600002, 2036002, 1, 25)",
+                "INSERT INTO tdPriceLists (PriceListID, PriceListDesc, PriceListType, CurrUnit, PriceDecimals, PriceType, ActionPriceList, Inactive) VALUES " +
+                "(26050051, 'Preise 2605', 0, 'EUR', 2, 0, 26050052, 0), (26050052, 'Aktion 2605', 1, 'EUR', -1, -1, 0, -1)",
+                "INSERT INTO tdPriceListProducts (PriceID, PriceListID, ProductID, VariantID, Quantity, Price) VALUES " +
+                "(26050051, 26050051, 26050011, 0, 0, 12.5), (26050052, 26050051, 26050012, 0, 0, 40), (26050053, 26050051, 26050012, 0, 10, 36)",
+                "INSERT INTO tdProductGroupCustomers (CustomerID, ProductGroup, Discount, PriceListID) VALUES (26050001, 'PG2605', 5, 26050051), (26050002, 'PG2605', 7.5, 0)",
+                "INSERT INTO tdCommissions (CommissionGroup, CustomerGroup, ProductGroup, CommissionRate) VALUES ('PROV2605', 'KG2605A', 'PG2605', 3), ('PROV2605', '*', 'PG2605', 2)",
+                "INSERT INTO tdDiscountMatrixMain (MainMatrixID, MainMatrixDesc) VALUES (26050041, 'Rabattmatrix 2605')",
+                "INSERT INTO tdDiscountMatrix (MatrixID, MainMatrixID, PriceGroupProduct, PriceGroupCustomer, Quantity, Discount) VALUES " +
+                "(26050041, 26050041, 'PGP2605', '*', 0, 2), (26050042, 26050041, 'PGP2605', 'PGK2605', 0, 4), (26050043, 26050041, 'PGP2605', 'PGK2605', 10, 6)",
+                "INSERT INTO tdPriceGroupsCustomers (PriceGroupName, PriceGroupDesc) VALUES ('PGK2605', 'Kundenpreisgruppe 2605') ON CONFLICT DO NOTHING");
+            var rs = mrsRun(oClientInfo, "ABCCustomers", Period2036 + "<txtCustomerFromExt>K-2605-1</txtCustomerFromExt><txtCustomerToExt>K-2605-2</txtCustomerToExt><cboOrder>c.CustomerNumber</cboOrder>");
+            Assert.Equal(new[] { "A", "B" }, gasColumn(rs, "RptGroupValue"));
+            Assert.Equal(new[] { "90", "80" }, gasColumn(rs, "SumTurnover"));
+            rs = mrsRun(oClientInfo, "ABCProducts", Period2036 + "<txtProductFromExt>P-2605-1</txtProductFromExt><txtProductToExt>P-2605-2</txtProductToExt><cboOrder>p.ProductNumber</cboOrder>");
+            Assert.Equal(new[] { "50", "120" }, gasColumn(rs, "SumTurnover"));
+            rs = mrsRun(oClientInfo, "ABCSuppliers", Period2036 + "<txtSupplierFromExt>26001</txtSupplierFromExt><txtSupplierToExt>26002</txtSupplierToExt><cboOrder>su.SupplierNumber</cboOrder>");
+            Assert.Equal(new[] { "15", "25" }, gasColumn(rs, "SumTurnover"));
+            rs = mrsRun(oClientInfo, "CustomerProductDiscGrp", "<cboInActive>0</cboInActive><txtCustomerFromExt>K-2605-1</txtCustomerFromExt><txtCustomerToExt>K-2605-2</txtCustomerToExt>");
+            Assert.Equal(new[] { "5", "7,5" }, gasColumn(rs, "Discount"));
+            Assert.Equal(new[] { "Preise 2605", "" }, gasColumn(rs, "PriceListDesc"));
+            rs = mrsRun(oClientInfo, "DiscountMatrix", "<cboViewBy>0</cboViewBy><cboMainMatrixID>26050041</cboMainMatrixID>");
+            Assert.Equal(new[] { "Standard", "PGK2605", "" }, gasColumn(rs, "PriceGroup"));
+            Assert.Equal(new[] { "2", "4", "6" }, gasColumn(rs, "Discount"));
+            rs = mrsRun(oClientInfo, "DiscountMatrix", "<cboViewBy>1</cboViewBy><cboMainMatrixID>26050041</cboMainMatrixID><cboPriceGroupCustomers>PGK2605</cboPriceGroupCustomers>");
+            Assert.Equal(new[] { "0", "10" }, gasColumn(rs, "Quantity"));
+            rs = mrsRun(oClientInfo, "PriceLists", "<cboOrder>p.ProductNumber</cboOrder><txtPriceList>26050051</txtPriceList>");
+            Assert.Equal(new[] { "P-2605-1", "P-2605-2", "P-2605-2" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "12,50", "40,00", "36,00" }, gasColumn(rs, "Price"));
+            rs = mrsRun(oClientInfo, "PriceListsList", "<cboOrder>$1.PriceListDesc</cboOrder><cboCurrency>EUR</cboCurrency>");
+            Assert.Equal(new[] { "Aktion 2605" }, masColumnWhere(rs, "ActionPriceList", "EntityPriceLists", "26050051"));
+            Assert.Equal(new[] { "Inaktiv" }, masColumnWhere(rs, "PriceListType", "EntityPriceLists", "26050052"));
+            Assert.Equal(new[] { "Wie Währung" }, masColumnWhere(rs, "PriceDecimals", "EntityPriceLists", "26050052"));
+            rs = mrsRun(oClientInfo, "SalesBasicsCommissions", "<cboViewBy>0</cboViewBy><cboOrderBy>0</cboOrderBy><cboCommissionGroup>PROV2605</cboCommissionGroup>");
+            Assert.Equal(new[] { "Standard", "Kunden 2605 A" }, gasColumn(rs, "CustomerGroupDesc"));
+            Assert.Equal(new[] { "2", "3" }, gasColumn(rs, "CommissionRate"));
+        }
+        finally
+        {
+            mExecute(oClientInfo, "DELETE FROM tdStatPurchaseSuppliers WHERE PurchasePeriod = 2036002", "DELETE FROM tdProductGroupCustomers WHERE CustomerID IN (26050001, 26050002)",
+                "DELETE FROM tdPriceListProducts WHERE PriceListID IN (26050051, 26050052)", "DELETE FROM tdPriceLists WHERE PriceListID IN (26050051, 26050052)",
+                "DELETE FROM tdCommissions WHERE CommissionGroup = 'PROV2605'", "DELETE FROM tdDiscountMatrix WHERE MainMatrixID = 26050041",
+                "DELETE FROM tdDiscountMatrixMain WHERE MainMatrixID = 26050041");
+            mRemoveSalesStat(oClientInfo);
+        }
+    }
 }
