@@ -203,4 +203,116 @@ public class ReportRows26Sales132To136Tests
             mRemoveSalesStat(oClientInfo);
         }
     }
+
+    // Sales documents of 2036 for the commission, clerk and history reports: an invoice to customer
+    // A (two positions, from order source WEB2605) and a credit note to B, both with commissions of
+    // representative V-2605 (the first partly paid in batch 26050501, the second due only on full
+    // payment, the credit's deducted), a delivery note of the invoice's first position, and an
+    // offer to prospect IN-2605. The history is written as a final save writes it.
+    static void mMakeSalesOrders(ClientInfo oClientInfo)
+    {
+        mRemoveSalesOrders(oClientInfo);
+        mExecute(oClientInfo,
+            "INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, RevenueStat, CommissionType, WarehouseStock, IsOffer) VALUES (26051, 'Rechnung 2605', 'RE', 1, 1, 0, 0), " +
+            "(26052, 'Gutschrift 2605', 'GS', -1, -1, 1, 0), (26053, 'Lieferschein 2605', 'LS', 0, 0, -1, 0), (26054, 'Angebot 2605', 'AN', 0, 0, 0, -1) ON CONFLICT DO NOTHING",
+            "INSERT INTO tdAddresses (AddressID, Matchcode, Name1) VALUES (26050003, 'Vertreter 2605', 'Vera Vertreter'), (26050004, 'Interessent 2605', 'Ina Interessent') ON CONFLICT DO NOTHING",
+            "INSERT INTO tdRepresentatives (RepresentativeID, RepresentativeNumber, AddressID, CommissionFactor) VALUES (26050301, 'V-2605', 26050003, 1) ON CONFLICT DO NOTHING",
+            "INSERT INTO tdProspects (ProspectID, ProspectNumber, AddressID) VALUES (26050701, 'IN-2605', 26050004) ON CONFLICT DO NOTHING",
+            "INSERT INTO tdSalesOrderSources (SourceName, SourceDesc) VALUES ('WEB2605', 'Webshop 2605') ON CONFLICT DO NOTHING",
+            "INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, CustomerNumber, Matchcode, Name1, City, OrderDate, BookingDate, DeliveryDate, BookingPeriod, " +
+            "DivisionNr, UserName, OrderSource, CurrUnit, OrderSum, TaxSum, OrderSumGross, ProspectID, RepresentativeID, ValidTo) VALUES " +
+            "(26050201, 'RE-2605-1', 26051, 26050001, 'K-2605-1', 'Kunde 2605 A', 'Kunde A GmbH', 'Lübeck', '2036-02-10', '2036-02-10', NULL, 2036002, 1, 'ADM', 'WEB2605', 'EUR', 150, 28.5, 178.5, 0, 26050301, NULL), " +
+            "(26050202, 'GS-2605-2', 26052, 26050002, 'K-2605-2', 'Kunde 2605 B', 'Kunde B KG', 'Rostock', '2036-02-20', '2036-02-20', NULL, 2036002, 1, 'ADM', NULL, 'EUR', 20, 3.8, 23.8, 0, 26050301, NULL), " +
+            "(26050203, 'LS-2605-3', 26053, 26050001, 'K-2605-1', 'Kunde 2605 A', 'Kunde A GmbH', 'Lübeck', '2036-02-12', '2036-02-12', '2036-02-14', 2036002, 1, 'ADM', NULL, 'EUR', 0, 0, 0, 0, 0, NULL), " +
+            "(26050204, 'AN-2605-4', 26054, 0, NULL, 'Interessent 2605', NULL, NULL, '2036-01-05', '2036-01-05', NULL, 2036001, 1, 'ADM', NULL, 'EUR', 120, 22.8, 142.8, 26050701, 26050301, '2036-02-05')",
+            "INSERT INTO tdSalesOrderMainPos (MainPositionID, InitialOrderID, State1) VALUES (26050601, 26050201, 2), (26050602, 26050202, 0)",
+            "INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, PosType, ProductID, ProductNumber, Name1, Quantity, BaseQuantity, Unit, BaseUnit, Price, PriceS, " +
+            "InternalTurnover, InternalRevenue, ValuationPrice, ProductGroup, MainPosID, DeliveryDate) VALUES " +
+            "(26050211, 26050201, 1, '1', 1, 26050011, 'P-2605-1', 'Lampe', 2, 2, 'Stk', 'Stk', 50, 100, 100, 40, 30, 'PG2605', 0, NULL), " +
+            "(26050212, 26050201, 2, '2', 1, 26050012, 'P-2605-2', 'Schirm', 1, 1, 'Stk', 'Stk', 50, 50, 50, 10, 40, 'PG2605', 0, NULL), " +
+            "(26050213, 26050202, 1, '1', 1, 26050011, 'P-2605-1', 'Lampe', 1, 1, 'Stk', 'Stk', 20, 20, 20, 8, 12, 'PG2605', 26050602, '2036-02-20'), " +
+            "(26050214, 26050203, 1, '1', 1, 26050011, 'P-2605-1', 'Lampe', 2, 2, 'Stk', 'Stk', 50, 100, 100, 0, 0, 'PG2605', 26050601, '2036-02-14'), " +
+            "(26050215, 26050204, 1, '1', 1, 26050012, 'P-2605-2', 'Schirm', 3, 3, 'Stk', 'Stk', 40, 120, 120, 0, 0, 'PG2605', 0, NULL)",
+            "INSERT INTO tdSalesOrderPosCommissions (CommissionID, OrderID, OrderPosID, Representative, Commission, CommissionDueType, PaymentCompleted, CustomerPaymentRate, " +
+            "PaymentSum, GroupRate, IndividualRate) VALUES (26050401, 26050201, 26050211, 26050301, 10, 0, 0, 0, 4, 10, 0), " +
+            "(26050402, 26050201, 26050212, 26050301, 5, 1, 0, 50, 0, 10, 0), (26050403, 26050202, 26050213, 26050301, 2, 0, 0, 0, 0, 0, 10)",
+            "INSERT INTO tdCommissionPaymentBatches (BatchID, BatchDesc, BatchDate) VALUES (26050501, 'Abrechnung 2605', '2036-03-01')",
+            "INSERT INTO tdCommissionPayments (BatchID, CommissionID, CommissionFactor, CommissionValue, PaymentDate, PaymentValue) VALUES (26050501, 26050401, 1, 4, '2036-03-01', 4)");
+        Assert.True(dorrador.BusinessTasks.Sales.Stat.SalesStat.gbAddSalesHistory(oClientInfo, 26050201));
+        Assert.True(dorrador.BusinessTasks.Sales.Stat.SalesStat.gbAddSalesHistory(oClientInfo, 26050202));
+    }
+
+    static void mRemoveSalesOrders(ClientInfo oClientInfo)
+    {
+        mExecute(oClientInfo, "DELETE FROM tdSalesOrderPosCommissions WHERE CommissionID BETWEEN 26050401 AND 26050499",
+            "DELETE FROM tdCommissionPayments WHERE BatchID = 26050501", "DELETE FROM tdCommissionPaymentBatches WHERE BatchID = 26050501",
+            "DELETE FROM tdStatSalesOrderPosHistory WHERE OrderID BETWEEN 26050201 AND 26050299", "DELETE FROM tdStatSalesOrderHistory WHERE OrderID BETWEEN 26050201 AND 26050299",
+            "DELETE FROM tdSalesOrderMainPos WHERE MainPositionID BETWEEN 26050601 AND 26050699",
+            "DELETE FROM tdSalesOrderPos WHERE OrderID BETWEEN 26050201 AND 26050299", "DELETE FROM tdSalesOrders WHERE OrderID BETWEEN 26050201 AND 26050299");
+    }
+
+    // 133 commissions: a representative's turnover and commission (the credit note deducts), the
+    // commissions still due (paid part taken off, a commission due on payment left out until the
+    // customer paid in full), and the payments of a batch; 136 the turnover per clerk.
+    [Fact]
+    public void CommissionReportsShowWhatIsEarnedDueAndPaid()
+    {
+        var oClientInfo = goSession();
+        mMakeSalesStat(oClientInfo);
+        mMakeSalesOrders(oClientInfo);
+        try
+        {
+            const string sDates = "<txtDateFrom>01.01.2036</txtDateFrom><txtDateTo>31.12.2036</txtDateTo>";
+            var rs = mrsRun(oClientInfo, "Commissions", "<cboOrder>0</cboOrder><cboReportMode>0</cboReportMode>" + sDates);
+            Assert.Equal(new[] { "26050301" }, gasColumn(rs, "EntityRepresentatives"));
+            Assert.Equal(new[] { "130" }, gasColumn(rs, "SUM"));
+            rs.MoveFirst();
+            Assert.Equal(13m, rs[4].cValue);
+            rs = mrsRun(oClientInfo, "Commissions", "<cboOrder>0</cboOrder><cboReportMode>1</cboReportMode>" + sDates);
+            Assert.Equal(new[] { "26050202", "26050201" }, gasColumn(rs, "EntitySalesOrders"));
+            Assert.Equal(new[] { "-20", "150" }, gasColumn(rs, "SUM"));
+            rs = mrsRun(oClientInfo, "MaturityList", "<cboGrouping>Representative</cboGrouping>" + sDates);
+            Assert.Equal(new[] { "RE-2605-1", "GS-2605-2" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "Webshop 2605", "" }, gasColumn(rs, "SourceDesc"));
+            Assert.Equal(new[] { "6", "-2" }, gasColumn(rs, "Payment"));
+            Assert.Equal(new[] { "sofort", "Abzug" }, gasColumn(rs, "DueType"));
+            rs = mrsRun(oClientInfo, "PaymentList", "<cboGrouping>PaymentBatch</cboGrouping>");
+            Assert.Equal(new[] { "4" }, masColumnWhere(rs, "PaymentValue", "RptGroupValue", "26050501"));
+            rs = mrsRun(oClientInfo, "TurnoverUsers", sDates + "<cboMode>1</cboMode><cboUser>ADM</cboUser>");
+            Assert.Equal(new[] { "PG2605" }, gasColumn(rs, "EntityProductGroups"));
+            Assert.Equal(new[] { "130" }, gasColumn(rs, "SUM"));
+        }
+        finally { mRemoveSalesOrders(oClientInfo); mRemoveSalesStat(oClientInfo); }
+    }
+
+    // 135 sales history: a product's and a customer's history lines, the positions of an order
+    // source and of a customer group, the delivered and returned quantities (a credit note counts
+    // back), and the offers to prospects with their positions.
+    [Fact]
+    public void SalesHistoryListsProductsCustomersDeliveriesAndProspectOffers()
+    {
+        var oClientInfo = goSession();
+        mMakeSalesStat(oClientInfo);
+        mMakeSalesOrders(oClientInfo);
+        try
+        {
+            var rs = mrsRun(oClientInfo, "SalesProducts", "<txtProduct>26050011</txtProduct><txtProductExt>P-2605-1</txtProductExt><cboOrder>SalesDate</cboOrder>");
+            Assert.Equal(new[] { "RE-2605-1", "GS-2605-2" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "2", "1" }, gasColumn(rs, "Quantity"));
+            rs = mrsRun(oClientInfo, "CustomerProducts", "<txtCustomer>26050001</txtCustomer><txtCustomerExt>K-2605-1</txtCustomerExt><cboOrder>SalesDate</cboOrder>");
+            Assert.Equal(new[] { "P-2605-1", "P-2605-2" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "P-2605-1", "P-2605-2" }, gasColumn(mrsRun(oClientInfo, "PosHistory", "<cboOrder>SalesDate</cboOrder><txtOrderSource>WEB2605</txtOrderSource>"), "ProductNumber"));
+            Assert.Equal(new[] { "GS-2605-2" }, gasColumn(mrsRun(oClientInfo, "PosHistory", "<cboOrder>SalesDate</cboOrder><cboCustomerGroup>KG2605B</cboCustomerGroup>"), "OrderNumber"));
+            rs = mrsRun(oClientInfo, "Deliveries", "<txtOrderDateFrom>01.01.2036</txtOrderDateFrom><txtOrderDateTo>31.12.2036</txtOrderDateTo>");
+            Assert.Equal(new[] { "26050203", "26050202" }, gasColumn(rs, "EntitySalesOrders"));
+            Assert.Equal(new[] { "26050201", "26050202" }, gasColumn(rs, "Entity_hiddenSalesOrders"));
+            Assert.Equal(new[] { "2", "-1" }, gasColumn(rs, "?column?"));
+            const string sOffers = "<cboOrder>so.OrderNumber</cboOrder><txtBookingDateFrom>01.01.2036</txtBookingDateFrom><txtBookingDateTo>31.12.2036</txtBookingDateTo>";
+            rs = mrsRun(oClientInfo, "ProspectOffers", sOffers);
+            Assert.Equal(new[] { "IN-2605" }, gasColumn(rs, "ProspectNumber"));
+            Assert.Equal(new[] { "142,8" }, gasColumn(rs, "OrderSumGross"));
+            Assert.Equal(new[] { "120" }, gasColumn(mrsRun(oClientInfo, "ProspectOffers", sOffers + "<chkPositions>-1</chkPositions>"), "PriceComplete"));
+        }
+        finally { mRemoveSalesOrders(oClientInfo); mRemoveSalesStat(oClientInfo); }
+    }
 }
