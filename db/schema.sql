@@ -3114,7 +3114,7 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderContracts (ContractID integer PRIMARY KEY
   ContractNumber varchar(50), ContractTypeName varchar(50), CustomerID integer NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0,
   PositionType integer NOT NULL DEFAULT 0, PreserveCustomer smallint NOT NULL DEFAULT 0, FactorCalcMode integer NOT NULL DEFAULT 0,
   AddHeadText text, OrderReferenceText varchar(255),
-  ContractDesc varchar(255), Representative integer, CancelDate timestamp, DocumentsReceived smallint NOT NULL DEFAULT 0, DocumentsSent smallint NOT NULL DEFAULT 0, MemoText text, ChangeDate timestamp, ChangeUser varchar(50), OrderDate timestamp);
+  ContractDesc varchar(255), Representative integer, CancelDate timestamp, DocumentsReceived timestamp, DocumentsSent timestamp, MemoText text, ChangeDate timestamp, ChangeUser varchar(50), OrderDate timestamp);
 -- The contract run: a contract's order rows (order type, the term's interval: value, type, standard
 -- interval, split orders), its pauses, the batches of a run and each order's result.
 CREATE TABLE IF NOT EXISTS tdSalesOrderContractTerms (TermID integer PRIMARY KEY, TermDesc varchar(100), IntervallValue integer NOT NULL DEFAULT 0,

@@ -315,4 +315,70 @@ public class ReportRows26Sales132To136Tests
         }
         finally { mRemoveSalesOrders(oClientInfo); mRemoveSalesStat(oClientInfo); }
     }
+
+    // 134 sales contracts: two active contracts of type ABO2605 on contract orders (type 13) of
+    // customers A and B, monthly (the first with its documents sent, the second's received), an
+    // inactive one; a contract run of February made the first one's invoice and failed for the
+    // second; a reorganisation report names the invoice's position.
+    [Fact]
+    public void ContractReportsListDocumentsOrdersRunsAndMonthlyValues()
+    {
+        var oClientInfo = goSession();
+        mMakeSalesStat(oClientInfo);
+        mMakeSalesOrders(oClientInfo);
+        try
+        {
+            mExecute(oClientInfo,
+                "INSERT INTO tdSalesOrderContractTypes VALUES ('ABO2605', 'Abo 2605') ON CONFLICT DO NOTHING",
+                "INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, CustomerNumber, Matchcode, OrderDate, BookingDate, BookingPeriod, DivisionNr, UserName, " +
+                "CurrUnit, OrderSum, TaxSum, OrderSumGross, CurrRate) VALUES (26050205, 'VT-2605-5', 13, 26050001, 'K-2605-1', 'Kunde 2605 A', '2035-12-20', '2035-12-20', 2035012, 1, 'ADM', 'EUR', 100, 19, 119, 1), " +
+                "(26050206, 'VT-2605-6', 13, 26050002, 'K-2605-2', 'Kunde 2605 B', '2035-12-21', '2035-12-21', 2035012, 1, 'ADM', 'EUR', 40, 7.6, 47.6, 1)",
+                "INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, PosType, ProductID, ProductNumber, Name1, Quantity, BaseQuantity, Unit, BaseUnit, Price, PriceS, " +
+                "InternalTurnover, InternalRevenue) VALUES (26050216, 26050205, 1, '1', 1, 26050011, 'P-2605-1', 'Lampe', 2, 2, 'Stk', 'Stk', 50, 100, 100, 30), " +
+                "(26050217, 26050206, 1, '1', 1, 26050012, 'P-2605-2', 'Schirm', 1, 1, 'Stk', 'Stk', 40, 40, 40, 10)",
+                "INSERT INTO tdSalesOrderContracts (ContractID, ContractNumber, ContractDesc, ContractTypeName, CustomerID, OrderID, Active, PositionType, StartDate, EndDate, " +
+                "DocumentsSent, DocumentsReceived) VALUES (26050801, 'V-2605-1', 'Lampenabo', 'ABO2605', 26050001, 26050205, -1, 2, '2036-01-01', '2036-12-31', '2036-01-02', NULL), " +
+                "(26050802, 'V-2605-2', 'Schirmabo', 'ABO2605', 26050002, 26050206, -1, 2, '2036-01-01', NULL, '2036-01-02', '2036-01-10'), " +
+                "(26050803, 'V-2605-3', 'Altabo', 'ABO2605', 26050001, 26050205, 0, 2, '2035-01-01', '2035-12-31', NULL, NULL)",
+                "INSERT INTO tdSalesOrderContractTerms (TermID, TermDesc, IntervallValue, IntervallType) VALUES (26050821, 'Monat 2605', 1, 2) ON CONFLICT DO NOTHING",
+                "INSERT INTO tdSalesOrderContractOrders (ContractOrderID, ContractID, OrderType, ContractTermID) VALUES (26050811, 26050801, 26051, 26050821), (26050812, 26050802, 26051, 26050821)",
+                "INSERT INTO tdSalesOrderContractBatches (ContractBatchID, UserName, CreationDate, DueDate, DivisionNr, BatchDesc) VALUES (26050831, 'ADM', '2036-02-01', '2036-02-01', 1, 'Lauf 2605')",
+                "INSERT INTO tdSalesOrderContractResults (ContractResultsID, ContractBatchID, ContractID, OrderID, StartDate, EndDate, ErrorText) VALUES " +
+                "(26050841, 26050831, 26050801, 26050201, '2036-02-01', '2036-02-29', NULL), (26050842, 26050831, 26050802, 0, '2036-02-01', '2036-02-29', 'Fehler 2605')",
+                "INSERT INTO tdSalesOrderContractAdminReport (ReportID, ReportDesc) VALUES (26050851, 'Reorg 2605')",
+                "INSERT INTO tdSalesOrderContractsAdminReportPos (ReportPosID, ReportID, OrderID, OrderPosID) VALUES (26050861, 26050851, 26050201, 26050211)",
+                "INSERT INTO tdContacts (ContactID, AddressID, ContactNumber, LastName) VALUES (26050901, 26050001, 'AP-2605-1', 'Albers') ON CONFLICT DO NOTHING");
+            const string sActive = "<cboSort>0</cboSort><chkShowActive>1</chkShowActive><cboContractTypeName>ABO2605</cboContractTypeName>";
+            var rs = mrsRun(oClientInfo, "ContractDocuments", sActive);
+            Assert.Equal(new[] { "V-2605-1", "V-2605-2" }, gasColumn(rs, "ContractNumber"));
+            Assert.Equal(new[] { "versendet", "vollständig" }, gasColumn(rs, "DocumentsState"));
+            Assert.Equal(new[] { "V-2605-1" }, gasColumn(mrsRun(oClientInfo, "ContractDocuments", sActive + "<cboDocumentsState>2</cboDocumentsState>"), "ContractNumber"));
+            Assert.Equal(new[] { "V-2605-3" }, gasColumn(mrsRun(oClientInfo, "ContractDocuments", "<cboSort>0</cboSort><cboContractTypeName>ABO2605</cboContractTypeName>"), "ContractNumber"));
+            Assert.Equal(new[] { "AP-2605-1" }, gasColumn(mrsRun(oClientInfo, "ContractDocumentsAbo", sActive), "ContactNumber"));
+            rs = mrsRun(oClientInfo, "ListOrders", "<cboOrder>soc.ContractNumber</cboOrder><chkShowActive>1</chkShowActive><cboContractTypeName>ABO2605</cboContractTypeName>");
+            Assert.Equal(new[] { "VT-2605-5", "VT-2605-6" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "30", "25" }, gasColumn(rs, "RevenuePercent"));
+            const string sCustomers = "<cboSort>0</cboSort><txtCustomerFromExt>K-2605-1</txtCustomerFromExt><txtCustomerToExt>K-2605-2</txtCustomerToExt><cboCurrency>EUR</cboCurrency>";
+            Assert.Equal(new[] { "119", "47,6" }, gasColumn(mrsRun(oClientInfo, "Orders", sCustomers), "OrderSumGrossWish"));
+            Assert.Equal(new[] { "P-2605-1", "P-2605-2" }, gasColumn(mrsRun(oClientInfo, "Orders", sCustomers + "<chkShowOrderPos>1</chkShowOrderPos>"), "ProductNumber"));
+            const string sRun = "<cboSort>0</cboSort><txtDateFrom>01.01.2036</txtDateFrom><txtDateTo>31.12.2036</txtDateTo><cboCurrency>EUR</cboCurrency>";
+            Assert.Equal(new[] { "2" }, gasColumn(mrsRun(oClientInfo, "Processes", sRun), "Anzahl"));
+            Assert.Equal(new[] { "1" }, gasColumn(mrsRun(oClientInfo, "Processes", sRun + "<chkShowError>1</chkShowError><cboError>1</cboError>"), "Anzahl"));
+            Assert.Equal(new[] { "P-2605-1" }, gasColumn(mrsRun(oClientInfo, "Reorg", "<txtReportID>26050851</txtReportID>"), "ProductNumber"));
+            const string sQuarter = "<cboTimerange>2</cboTimerange><txtDateFrom>01.01.2036</txtDateFrom><txtDateTo>31.03.2036</txtDateTo><cboContractTypeName>ABO2605</cboContractTypeName><cboCurrency>EUR</cboCurrency>";
+            rs = mrsRun(oClientInfo, "Stocks", sQuarter);
+            Assert.Equal(new[] { "140", "140", "140" }, gasColumn(rs, "Value"));
+            Assert.Equal(new[] { "40", "40", "40" }, gasColumn(rs, "Revenue"));
+            Assert.Equal(new[] { "0", "150", "0" }, gasColumn(mrsRun(oClientInfo, "Turnovers", sQuarter), "Value"));
+        }
+        finally
+        {
+            mExecute(oClientInfo, "DELETE FROM tdSalesOrderContractsAdminReportPos WHERE ReportID = 26050851", "DELETE FROM tdSalesOrderContractAdminReport WHERE ReportID = 26050851",
+                "DELETE FROM tdSalesOrderContractResults WHERE ContractBatchID = 26050831", "DELETE FROM tdSalesOrderContractBatches WHERE ContractBatchID = 26050831",
+                "DELETE FROM tdSalesOrderContractOrders WHERE ContractID BETWEEN 26050801 AND 26050803", "DELETE FROM tdSalesOrderContracts WHERE ContractID BETWEEN 26050801 AND 26050803",
+                "DELETE FROM tdContacts WHERE ContactID = 26050901");
+            mRemoveSalesOrders(oClientInfo);
+            mRemoveSalesStat(oClientInfo);
+        }
+    }
 }
