@@ -213,8 +213,9 @@ public class ReportRows26Sales132To136Tests
     {
         mRemoveSalesOrders(oClientInfo);
         mExecute(oClientInfo,
-            "INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, RevenueStat, CommissionType, WarehouseStock, IsOffer) VALUES (26051, 'Rechnung 2605', 'RE', 1, 1, 0, 0), " +
-            "(26052, 'Gutschrift 2605', 'GS', -1, -1, 1, 0), (26053, 'Lieferschein 2605', 'LS', 0, 0, -1, 0), (26054, 'Angebot 2605', 'AN', 0, 0, 0, -1) ON CONFLICT DO NOTHING",
+            "INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, RevenueStat, CommissionType, WarehouseStock, IsOffer, StateOutput) VALUES " +
+            "(26051, 'Rechnung 2605', 'RE', 1, 1, 0, 0, 4), (26052, 'Gutschrift 2605', 'GS', -1, -1, 1, 0, 4), (26053, 'Lieferschein 2605', 'LS', 0, 0, -1, 0, 2), " +
+            "(26054, 'Angebot 2605', 'AN', 0, 0, 0, -1, 0)",
             "INSERT INTO tdAddresses (AddressID, Matchcode, Name1) VALUES (26050003, 'Vertreter 2605', 'Vera Vertreter'), (26050004, 'Interessent 2605', 'Ina Interessent') ON CONFLICT DO NOTHING",
             "INSERT INTO tdRepresentatives (RepresentativeID, RepresentativeNumber, AddressID, CommissionFactor) VALUES (26050301, 'V-2605', 26050003, 1) ON CONFLICT DO NOTHING",
             "INSERT INTO tdProspects (ProspectID, ProspectNumber, AddressID) VALUES (26050701, 'IN-2605', 26050004) ON CONFLICT DO NOTHING",
@@ -248,7 +249,8 @@ public class ReportRows26Sales132To136Tests
             "DELETE FROM tdCommissionPayments WHERE BatchID = 26050501", "DELETE FROM tdCommissionPaymentBatches WHERE BatchID = 26050501",
             "DELETE FROM tdStatSalesOrderPosHistory WHERE OrderID BETWEEN 26050201 AND 26050299", "DELETE FROM tdStatSalesOrderHistory WHERE OrderID BETWEEN 26050201 AND 26050299",
             "DELETE FROM tdSalesOrderMainPos WHERE MainPositionID BETWEEN 26050601 AND 26050699",
-            "DELETE FROM tdSalesOrderPos WHERE OrderID BETWEEN 26050201 AND 26050299", "DELETE FROM tdSalesOrders WHERE OrderID BETWEEN 26050201 AND 26050299");
+            "DELETE FROM tdSalesOrderPos WHERE OrderID BETWEEN 26050201 AND 26050299", "DELETE FROM tdSalesOrders WHERE OrderID BETWEEN 26050201 AND 26050299",
+            "DELETE FROM tdSalesOrderTypes WHERE OrderType BETWEEN 26051 AND 26054");
     }
 
     // 133 commissions: a representative's turnover and commission (the credit note deducts), the
@@ -287,7 +289,7 @@ public class ReportRows26Sales132To136Tests
 
     // 135 sales history: a product's and a customer's history lines, the positions of an order
     // source and of a customer group, the delivered and returned quantities (a credit note counts
-    // back), and the offers to prospects with their positions.
+    // back), the offers to prospects with their positions, and the charges delivered and returned.
     [Fact]
     public void SalesHistoryListsProductsCustomersDeliveriesAndProspectOffers()
     {
@@ -312,8 +314,32 @@ public class ReportRows26Sales132To136Tests
             Assert.Equal(new[] { "IN-2605" }, gasColumn(rs, "ProspectNumber"));
             Assert.Equal(new[] { "142,8" }, gasColumn(rs, "OrderSumGross"));
             Assert.Equal(new[] { "120" }, gasColumn(mrsRun(oClientInfo, "ProspectOffers", sOffers + "<chkPositions>-1</chkPositions>"), "PriceComplete"));
+
+            // Charges A (delivered) and B (taken back by the credit note) of product 1, each a
+            // variant under a main variant, booked through the stock journal of the positions.
+            mExecute(oClientInfo,
+                "INSERT INTO tdProductVariants (VariantID, ProductID, VariantDesc, MainVariantID) VALUES (26050023, 26050011, 'Charge A', 26050021), (26050024, 26050011, 'Charge B', 26050022)",
+                "INSERT INTO tdCharges (ChargeID, ChargeNumber, ProductID, DimensionID, ExpirationDate) VALUES (26050951, 'CH-2605-A', 26050011, 26059, '2037-01-31'), " +
+                "(26050952, 'CH-2605-B', 26050011, 26059, '2037-06-30')",
+                "INSERT INTO tdDimensionCombinations (DimensionID, DimensionValueID, VariantID) VALUES (26059, 26050951, 26050023), (26059, 26050952, 26050024)",
+                "INSERT INTO tdStockJournalMain (JournalMainID, PosID, ProductID) VALUES (26050961, 26050971, 26050011), (26050962, 26050972, 26050011)",
+                "INSERT INTO tdStockJournalWarehouse (JournalWarehouseID, JournalMainID, VariantID, QuantityRemoved, QuantityAdded) VALUES " +
+                "(26050961, 26050961, 26050023, 2, 0), (26050962, 26050962, 26050024, 0, 1)",
+                "UPDATE tdSalesOrderPos SET StockPosID = 26050971 WHERE OrderPosID = 26050214", "UPDATE tdSalesOrderPos SET StockPosID = 26050972 WHERE OrderPosID = 26050213");
+            rs = mrsRun(oClientInfo, "SalesCharges", "<txtCharge>CH-2605</txtCharge><cboOrder>s.ChargeNumber</cboOrder>");
+            Assert.Equal(new[] { "LS-2605-3", "GS-2605-2" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "2", "-1" }, gasColumn(rs, "?column?"));
+            Assert.Equal(new[] { "grün", "gelb" }, gasColumn(rs, "VariantDesc"));
+            Assert.Equal(new[] { "CH-2605-A" }, gasColumn(mrsRun(oClientInfo, "SalesCharges", "<txtCharge>CH-2605</txtCharge><cboOrderType>3</cboOrderType>"), "ChargeNumber"));
         }
-        finally { mRemoveSalesOrders(oClientInfo); mRemoveSalesStat(oClientInfo); }
+        finally
+        {
+            mExecute(oClientInfo, "DELETE FROM tdStockJournalWarehouse WHERE JournalWarehouseID IN (26050961, 26050962)",
+                "DELETE FROM tdStockJournalMain WHERE JournalMainID IN (26050961, 26050962)", "DELETE FROM tdDimensionCombinations WHERE DimensionID = 26059",
+                "DELETE FROM tdCharges WHERE ChargeID IN (26050951, 26050952)", "DELETE FROM tdProductVariants WHERE VariantID IN (26050023, 26050024)");
+            mRemoveSalesOrders(oClientInfo);
+            mRemoveSalesStat(oClientInfo);
+        }
     }
 
     // 134 sales contracts: two active contracts of type ABO2605 on contract orders (type 13) of
