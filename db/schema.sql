@@ -5429,7 +5429,7 @@ CREATE TABLE IF NOT EXISTS tdLeadTransferStates (StateID integer PRIMARY KEY, St
 CREATE TABLE IF NOT EXISTS tdProjects (ProjectID integer PRIMARY KEY, ProjectNumber varchar(50), Matchcode varchar(100), CustomerID integer,
   DivisionNr integer NOT NULL DEFAULT 1, ProjectGroup varchar(50), ProjectState varchar(50), ProjectManager varchar(50), StartDate timestamp,
   EndDate timestamp, IsCompleted smallint NOT NULL DEFAULT 0, InActive smallint NOT NULL DEFAULT 0, Memo text, MemoText text);
-CREATE TABLE IF NOT EXISTS tdProjectGroups (ProjectGroupName varchar(50) PRIMARY KEY, ProjectGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdProjectGroups (ProjectGroupName varchar(50) PRIMARY KEY, ProjectGroupDesc varchar(100), ProjectGroupTree varchar(255));
 CREATE TABLE IF NOT EXISTS tdProjectStates (ProjectStateName varchar(50) PRIMARY KEY, ProjectStateDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdProjectOrderPos (ProjectID integer, OrderID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   Price numeric(19,4) NOT NULL DEFAULT 0);

@@ -288,8 +288,9 @@ public class ReportRows26Sales132To136Tests
     }
 
     // 135 sales history: a product's and a customer's history lines, the positions of an order
-    // source and of a customer group, the delivered and returned quantities (a credit note counts
-    // back), the offers to prospects with their positions, and the charges delivered and returned.
+    // source, a customer group and a project group (with its sub-groups), the delivered and
+    // returned quantities (a credit note counts back), the offers to prospects with their
+    // positions, and the charges delivered and returned.
     [Fact]
     public void SalesHistoryListsProductsCustomersDeliveriesAndProspectOffers()
     {
@@ -305,6 +306,16 @@ public class ReportRows26Sales132To136Tests
             Assert.Equal(new[] { "P-2605-1", "P-2605-2" }, gasColumn(rs, "ProductNumber"));
             Assert.Equal(new[] { "P-2605-1", "P-2605-2" }, gasColumn(mrsRun(oClientInfo, "PosHistory", "<cboOrder>SalesDate</cboOrder><txtOrderSource>WEB2605</txtOrderSource>"), "ProductNumber"));
             Assert.Equal(new[] { "GS-2605-2" }, gasColumn(mrsRun(oClientInfo, "PosHistory", "<cboOrder>SalesDate</cboOrder><cboCustomerGroup>KG2605B</cboCustomerGroup>"), "OrderNumber"));
+            // The invoice's project lies in a sub-group of project group PRJ2605: only the
+            // sub-group option reaches it from the main group.
+            mExecute(oClientInfo, "INSERT INTO tdProjectGroups (ProjectGroupName, ProjectGroupDesc, ProjectGroupTree) VALUES ('PRJ2605', 'Projekte 2605', '2605.'), " +
+                "('PRJ2605S', 'Unterprojekte 2605', '2605.1.') ON CONFLICT DO NOTHING",
+                "INSERT INTO tdProjects (ProjectID, ProjectNumber, Matchcode, ProjectGroup) VALUES (26050991, 'PR-2605', 'Projekt 2605', 'PRJ2605S') ON CONFLICT DO NOTHING",
+                "UPDATE tdStatSalesOrderHistory SET ProjectID = 26050991 WHERE OrderID = 26050201");
+            const string sProjects = "<cboOrder>SalesDate</cboOrder><cboProjectGroup>PRJ2605</cboProjectGroup>";
+            string sInfo = "";
+            Assert.Equal(0, goReport(oClientInfo, "PosHistory").glGetRptPageCount(oClientInfo, "<DlgParams>" + sProjects + "</DlgParams>", ref sInfo));
+            Assert.Equal(new[] { "26050991", "26050991" }, gasColumn(mrsRun(oClientInfo, "PosHistory", sProjects + "<chkProjectSubGroups>1</chkProjectSubGroups>"), "EntityProjects"));
             rs = mrsRun(oClientInfo, "Deliveries", "<txtOrderDateFrom>01.01.2036</txtOrderDateFrom><txtOrderDateTo>31.12.2036</txtOrderDateTo>");
             Assert.Equal(new[] { "26050203", "26050202" }, gasColumn(rs, "EntitySalesOrders"));
             Assert.Equal(new[] { "26050201", "26050202" }, gasColumn(rs, "Entity_hiddenSalesOrders"));
@@ -336,7 +347,8 @@ public class ReportRows26Sales132To136Tests
         {
             mExecute(oClientInfo, "DELETE FROM tdStockJournalWarehouse WHERE JournalWarehouseID IN (26050961, 26050962)",
                 "DELETE FROM tdStockJournalMain WHERE JournalMainID IN (26050961, 26050962)", "DELETE FROM tdDimensionCombinations WHERE DimensionID = 26059",
-                "DELETE FROM tdCharges WHERE ChargeID IN (26050951, 26050952)", "DELETE FROM tdProductVariants WHERE VariantID IN (26050023, 26050024)");
+                "DELETE FROM tdCharges WHERE ChargeID IN (26050951, 26050952)", "DELETE FROM tdProductVariants WHERE VariantID IN (26050023, 26050024)",
+                "DELETE FROM tdProjects WHERE ProjectID = 26050991");
             mRemoveSalesOrders(oClientInfo);
             mRemoveSalesStat(oClientInfo);
         }
