@@ -2793,7 +2793,8 @@ INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, ProductID, Quantity) VALUES (9
 -- 016 BusinessTasks.Base.DataReorg, 090 InfoBudget, 087 BaseAddressImport, 039 ChiefInfo
 -- ---------------------------------------------------------------------------------------------
 -- 016: sales statistics details with the groups they were booked under; the procedure
--- spwfStatSalesReorg rebuilds the customer-group totals from a start period.
+-- spwfStatSalesReorg rebuilds the customer-group totals from a start period (replaced below, with
+-- 136's total tables, by the form that rebuilds all sales totals).
 CREATE TABLE IF NOT EXISTS tdStatSalesDetail (StatID integer PRIMARY KEY, SalesPeriod integer, CustomerID integer NOT NULL DEFAULT 0, OrderPosCombID integer NOT NULL DEFAULT 0,
   ProductID integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0, CustomerGroup varchar(50), ProductGroup varchar(50),
   RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, Turnover numeric(19,4) NOT NULL DEFAULT 0);
