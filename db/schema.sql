@@ -2792,20 +2792,13 @@ INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, ProductID, Quantity) VALUES (9
 -- ---------------------------------------------------------------------------------------------
 -- 016 BusinessTasks.Base.DataReorg, 090 InfoBudget, 087 BaseAddressImport, 039 ChiefInfo
 -- ---------------------------------------------------------------------------------------------
--- 016: sales statistics details with the groups they were booked under; the procedure
--- spwfStatSalesReorg rebuilds the customer-group totals from a start period (replaced below, with
--- 136's total tables, by the form that rebuilds all sales totals).
+-- 016: sales statistics details with the groups they were booked under; spwfStatSalesReorg (below,
+-- with 136's total tables) rebuilds the totals from a start period.
 CREATE TABLE IF NOT EXISTS tdStatSalesDetail (StatID integer PRIMARY KEY, SalesPeriod integer, CustomerID integer NOT NULL DEFAULT 0, OrderPosCombID integer NOT NULL DEFAULT 0,
   ProductID integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0, CustomerGroup varchar(50), ProductGroup varchar(50),
   RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, Turnover numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStatSalesCustomerGroups (CustomerGroup varchar(50), SalesPeriod integer, DivisionNr integer NOT NULL DEFAULT 1, CombinationsMark smallint NOT NULL DEFAULT 0,
   Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Revenue numeric(19,4) NOT NULL DEFAULT 0);
-CREATE OR REPLACE FUNCTION spwfStatSalesReorg(lStartPeriod integer) RETURNS void LANGUAGE sql AS $$
-  DELETE FROM tdStatSalesCustomerGroups WHERE SalesPeriod >= lStartPeriod;
-  INSERT INTO tdStatSalesCustomerGroups (CustomerGroup, SalesPeriod, DivisionNr, Turnover)
-    SELECT CustomerGroup, SalesPeriod, DivisionNr, SUM(Turnover) FROM tdStatSalesDetail WHERE SalesPeriod >= lStartPeriod
-    GROUP BY CustomerGroup, SalesPeriod, DivisionNr;
-$$;
 INSERT INTO tdStatSalesDetail (StatID, SalesPeriod, CustomerID, CustomerGroup, Turnover) VALUES
   (1601, 2023012, 12211, 'Alt', 100), (1602, 2024001, 12211, 'Alt', 200), (1603, 2024002, 12211, 'Alt', 300) ON CONFLICT DO NOTHING;
 -- 016: purchase statistics details likewise; spwfStatPurchaseReorg (below, with 130's totals) rebuilds the totals.
