@@ -777,8 +777,8 @@ ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFA
 ALTER TABLE tdBaseNumberFormats ADD COLUMN IF NOT EXISTS NumberPrefix varchar(20);
 CREATE TABLE IF NOT EXISTS tdImpersonalAccounts (AccountID integer PRIMARY KEY, AccountNumber varchar(20), AccountDesc varchar(100),
   CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0);
-CREATE TABLE tdCostCenter (CostCenterID integer PRIMARY KEY, CostCenterNumber varchar(20));
-CREATE TABLE tdCostObjectives (CostObjectiveID integer PRIMARY KEY, CostObjectiveNumber varchar(20));
+CREATE TABLE tdCostCenter (CostCenterID integer PRIMARY KEY, CostCenterNumber varchar(20), CostCenterGroup varchar(50));
+CREATE TABLE tdCostObjectives (CostObjectiveID integer PRIMARY KEY, CostObjectiveNumber varchar(20), CostObjectiveGroup varchar(50));
 CREATE TABLE tdCostBookingSessions (SessionID serial PRIMARY KEY, SessionDesc varchar(255), CostType integer, UserName varchar(50),
   DivisionNr integer, BookingDate timestamp, BookingPeriod integer);
 CREATE TABLE tdCostBookingSessionPos (PosID serial PRIMARY KEY, SessionID integer, CostType integer, PosState integer NOT NULL DEFAULT 0,
@@ -794,6 +794,11 @@ ALTER TABLE tdBookingJournalCostAcc ADD COLUMN IF NOT EXISTS CreditAmountInterna
   ADD COLUMN IF NOT EXISTS ImpersonalAccountID integer, ADD COLUMN IF NOT EXISTS CostCenter integer,
   ADD COLUMN IF NOT EXISTS CostObjective integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProjectID integer,
   ADD COLUMN IF NOT EXISTS DivisionNr integer, ADD COLUMN IF NOT EXISTS BookingDate timestamp;
+-- 123: the groups of cost centers and objects (a group's tree path begins its subgroups' paths)
+-- and the accounts of a cost type, the journals' group and cost type filters
+CREATE TABLE IF NOT EXISTS tdCostCenterGroups (CostCenterGroupName varchar(50) PRIMARY KEY, CostCenterGroupTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdCostObjectiveGroups (CostObjectiveGroupName varchar(50) PRIMARY KEY, CostObjectiveGroupTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdAccountingCostTypeAccounts (CostTypeID integer, AccountID integer);
 INSERT INTO tdCostCenter (CostCenterID, CostCenterNumber) VALUES (26500001, 'KS-26b1'), (26500002, 'KS-26b2') ON CONFLICT DO NOTHING;
 INSERT INTO tdCostObjectives (CostObjectiveID, CostObjectiveNumber) VALUES (26500001, 'KT-26b1') ON CONFLICT DO NOTHING;
 INSERT INTO tdImpersonalAccounts (AccountID, AccountNumber, AccountDesc) VALUES (26500001, '26b4711', 'Konto 26b') ON CONFLICT DO NOTHING;
@@ -4416,7 +4421,8 @@ CREATE TABLE IF NOT EXISTS tdSupportCases (CaseID integer PRIMARY KEY, CaseNumbe
   SupportQuestion text, SupportReply text, ExpectedCost numeric(19,4) NOT NULL DEFAULT 0, DueDate timestamp, CompletedDate timestamp, HandlingUser varchar(50), CreationDate timestamp, ChangeDate timestamp, ChangeUser varchar(50));
 CREATE TABLE IF NOT EXISTS tdHiringTimes (EntryID integer PRIMARY KEY, EntityID integer, RecordID integer, WorkingDate timestamp,
   TimeTypeID integer, ActivityID integer, StartTime timestamp, EndTime timestamp, Amount numeric(18,4), EntryDesc varchar(255),
-  ResourceID integer, IsCalculated integer, Memo text, IsDayToday smallint NOT NULL DEFAULT 0);
+  ResourceID integer, IsCalculated integer, Memo text, IsDayToday smallint NOT NULL DEFAULT 0,
+  UseForPayroll smallint NOT NULL DEFAULT 0, UseForCustomerSales smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdHiringTimeTypes (TimeTypeID integer PRIMARY KEY, TimeTypeDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdProjectActivities (ProjectActivityID integer PRIMARY KEY, ProjectActivityDesc varchar(255));
 ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS ResourceDesc varchar(255);
@@ -5676,7 +5682,7 @@ CREATE TABLE IF NOT EXISTS tdEmploymentSubOffices (EmploymentSubOfficeID integer
   EmploymentSubOfficeDesc varchar(100), AddressID integer);
 CREATE TABLE IF NOT EXISTS tdHRMPersonalServiceAgencies (PSAID integer PRIMARY KEY, PSANumber varchar(50), PSAName varchar(100), Competence varchar(100));
 CREATE TABLE IF NOT EXISTS tdHRMBatchNumbers (BatchNumberID integer PRIMARY KEY, BatchNumber varchar(50), PSAID integer, EmploymentSubOfficeID integer,
-  StartDate timestamp, EndDate timestamp);
+  StartDate timestamp, EndDate timestamp, EmployeeCount integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdBankIdentifiers (BankID integer PRIMARY KEY, GuideNumber varchar(20));
 CREATE TABLE IF NOT EXISTS tdHRMCalculationBatches (BatchID integer PRIMARY KEY, BatchPeriod integer, BatchDate timestamp);
 CREATE TABLE IF NOT EXISTS tdHRMCalculationResults (BatchID integer, EntityID integer, RecordID integer, TimeTypeID integer, Amount numeric(19,4) NOT NULL DEFAULT 0);

@@ -170,8 +170,9 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                     // removed and only empty or shared numbers are reported.
                     if (sResult.bIsNullOrEmpty())
                     {
-                        oRS.Delete();
-                        oRS.MoveFirst();
+                        // DeletePos leaves the row that followed in the current place.
+                        oRS.DeletePos();
+                        continue;
                     }
                     else
                         oRS["BfaNumber"].Value = Dictionary.gsTranslate(oClientInfo, "gleich mit") + ":" + sResult;
@@ -276,7 +277,10 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                     //Prüfen auf eindeutigkeit
                     string sResult = msCheckUnique(oClientInfo, "tdEmployees", "EmployeeID", oRS["EmployeeID"].lValue, "BfaNumber", oRS["BfaNumber"].sValue, false);
                     if (sResult.bIsNullOrEmpty())
-                        oRS.Delete();
+                    {
+                        oRS.DeletePos();
+                        continue;
+                    }
                     else
                         oRS["BfaNumber"].Value = Dictionary.gsTranslate(oClientInfo, "gleich mit") + ":" + sResult;
                 }

@@ -332,7 +332,10 @@ namespace SqlServer
             string A(int i) => i < a.Count ? R(a[i]) : "NULL";
             switch (name.ToUpperInvariant())
             {
-                case "ISNULL": return "COALESCE(" + R(kids) + ")";
+                case "ISNULL":                                                         // T-SQL's ISNULL takes the first argument's type: an integer
+                    if (a.Count == 2 && a[1].Count == 1 && a[1][0].K == 'n' && !a[1][0].S.Contains(".") && !(a[0].Count == 1 && Is(a[0][0], "NULL")))   // literal as the second one goes in as an untyped '0'
+                        return "COALESCE(" + A(0) + ", '" + a[1][0].S + "')";
+                    return "COALESCE(" + R(kids) + ")";
                 case "LEN": return "LENGTH(RTRIM(" + R(kids) + "))";
                 case "DATALENGTH": return "OCTET_LENGTH(" + R(kids) + ")";
                 case "GETDATE": case "SYSDATETIME": return "LOCALTIMESTAMP";
