@@ -152,4 +152,108 @@ public class ReportRows26HRMCostCRMTests
         }
         finally { mDropHRMData(oClientInfo); }
     }
+
+    // 124 CRM lists on three leads of 2031: A (open, due in 2031, two competitors), B (lost to
+    // competitor X after its transfer to a partner, overdue since 10.01.2026, one competitor) and
+    // C (no competitor, no due date).
+    [Fact]
+    public void CrmListsCountCompetitorsShowDueAndLostLeads()
+    {
+        var oClientInfo = goSession();
+        mDropCrmData(oClientInfo);
+        try
+        {
+            Exec(oClientInfo, "INSERT INTO tdAddresses (AddressID, Matchcode) VALUES (2630021, 'Lead A 26h3'), (2630022, 'Lead B 26h3'), (2630023, 'Lead C 26h3'), " +
+                "(2630024, 'Wettbewerb X 26h3'), (2630025, 'Wettbewerb Y 26h3'), (2630026, 'Partner 26h3')");
+            Exec(oClientInfo, "INSERT INTO tdCompetitors (CompetitorID, AddressID, CompetitorNumber) VALUES (2630001, 2630024, 'W-26h3-X'), (2630002, 2630025, 'W-26h3-Y')");
+            Exec(oClientInfo, "INSERT INTO tdPartners (PartnerID, AddressID) VALUES (2630001, 2630026)");
+            Exec(oClientInfo, "INSERT INTO tdLeads (LeadID, AddressID, LeadNumber, FirstContactDate, LeadDesc, LeadSource, LeadState, Result, TransferDate, NextDueDate, LostCompetitorID, LostReasonText) VALUES " +
+                "(2630001, 2630021, 'L-26h3-A', '2031-02-01', 'Halle', 1, 1, 0, NULL, '2031-05-01', NULL, NULL), " +
+                "(2630002, 2630022, 'L-26h3-B', '2031-03-01', 'Dach', 1, 2, 2, '2031-03-05', '2026-01-10', 2630001, 'Preis'), " +
+                "(2630003, 2630023, 'L-26h3-C', '2031-04-01', 'Tor', 1, 1, 0, NULL, NULL, NULL, NULL)");
+            Exec(oClientInfo, "INSERT INTO tdLeadCompetitors (LeadID, CompetitorID) VALUES (2630001, 2630001), (2630001, 2630002), (2630002, 2630001)");
+            Exec(oClientInfo, "INSERT INTO tdLeadTransfers (LeadID, PartnerID, TransferDate, TransferState) VALUES (2630002, 2630001, '2031-03-05', 1)");
+            const string s2031 = "<txtFirstContactDateFrom>01.01.2031</txtFirstContactDateFrom><txtFirstContactDateTo>31.12.2031</txtFirstContactDateTo>";
+            var rs = mrsRun(oClientInfo, "CompetitorHitList", s2031 + "<cboOrder>L.LeadNumber</cboOrder>");
+            Assert.Equal(new[] { "L-26h3-A", "L-26h3-B" }, gasColumn(rs, "Leadnummer"));
+            Assert.Equal(new[] { "2", "1" }, gasColumn(rs, "Anzahl_Mitbewerber"));
+            Assert.Equal(new[] { "Neu", "In Arbeit" }, gasColumn(rs, "Status"));
+
+            const string sDue = "<txtNextDueDateFrom>01.01.2026</txtNextDueDateFrom><txtNextDueDateTo>31.12.2031</txtNextDueDateTo><cboOrder>L.LeadNumber</cboOrder>";
+            rs = mrsRun(oClientInfo, "DueDateList", sDue);
+            Assert.Equal(new[] { "L-26h3-A", "L-26h3-B" }, gasColumn(rs, "LeadNumber"));
+            Assert.Equal(new[] { "offen", "Verloren" }, gasColumn(rs, "Ergebnis"));
+            Assert.Equal(new[] { "", "Partner 26h3" }, gasColumn(rs, "Partner"));
+            // Days overdue count from today for a due date already past only.
+            Assert.Equal(new[] { "", (System.DateTime.Today - new System.DateTime(2026, 1, 10)).Days.ToString() }, gasColumn(rs, "DueDays"));
+            Assert.Equal(new[] { "L-26h3-A" }, gasColumn(mrsRun(oClientInfo, "DueDateList", sDue + "<chkShowOpen>-1</chkShowOpen>"), "LeadNumber"));
+
+            rs = mrsRun(oClientInfo, "LostLeads", s2031);
+            Assert.Equal(new[] { "L-26h3-B" }, gasColumn(rs, "Leadnummer"));
+            Assert.Equal(new[] { "Partner 26h3" }, gasColumn(rs, "Partner"));
+            Assert.Equal(new[] { "Wettbewerb X 26h3" }, gasColumn(rs, "Gewinner"));
+            Assert.Equal(new[] { "Preis" }, gasColumn(rs, "Grund"));
+        }
+        finally { mDropCrmData(oClientInfo); }
+    }
+
+    static void mDropCrmData(ClientInfo oClientInfo)
+    {
+        Exec(oClientInfo, "DELETE FROM tdLeadTransfers WHERE LeadID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdLeadCompetitors WHERE LeadID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdLeads WHERE LeadID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdPartners WHERE PartnerID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdCompetitors WHERE CompetitorID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdAddresses WHERE AddressID BETWEEN 2630021 AND 2630039");
+    }
+
+    // 131 reminders: an open batch of creator H3X with two customers' proposals, one marked to be
+    // reminded (500 invoiced, 200 paid, 5 interest, 10 fee: 315 due) and one not; the batch log
+    // in detail lists only the marked one, the proposal's positions list its open items.
+    [Fact]
+    public void ReminderBatchLogAndProposalListTheMarkedReminders()
+    {
+        var oClientInfo = goSession();
+        mDropReminderData(oClientInfo);
+        try
+        {
+            Exec(oClientInfo, "INSERT INTO tdAddresses (AddressID, Matchcode) VALUES (2630041, 'Kunde M 26h3'), (2630042, 'Kunde N 26h3')");
+            Exec(oClientInfo, "INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber) VALUES (2630041, 2630041, 'K-26h3-1'), (2630042, 2630042, 'K-26h3-2')");
+            Exec(oClientInfo, "INSERT INTO tdReminderBatches (BatchID, BatchDesc, UserName, CreationDate) VALUES (2630001, 'Mahnlauf 26h3', 'H3X', '2031-02-01')");
+            Exec(oClientInfo, "INSERT INTO tdReminderSources (ReminderID, BatchID, CustomerID, ReminderLevel, CreateReminder, CurrUnit, SumInvoiced, SumPayed, SumInterest, ReminderFee) VALUES " +
+                "(2630001, 2630001, 2630041, 1, -1, 'EUR', 500, 200, 5, 10), (2630002, 2630001, 2630042, 1, 0, 'EUR', 80, 0, 0, 0)");
+            Exec(oClientInfo, "INSERT INTO tdCollectionTypes (CollectionTypeID, CollectionTypeDesc) VALUES ('UEB26h3', 'Überweisung 26h3')");
+            Exec(oClientInfo, "INSERT INTO tdOpenItemsDebtMain (OpenItemID, OpenItemNr, CustomerID, InitialDate, DueDate, CurrUnit, SumInvoiced, SumPayed, CollectionType, WaitState) VALUES " +
+                "(2630001, 'RE-26h3-1', 2630041, '2031-01-02', '2031-01-16', 'EUR', 300, 200, 'UEB26h3', 0), (2630002, 'RE-26h3-2', 2630041, '2031-01-05', '2031-01-19', 'EUR', 200, 0, 'UEB26h3', -1)");
+            Exec(oClientInfo, "INSERT INTO tdReminderSourcesPos (ReminderID, OpenItemID, CreateReminder) VALUES (2630001, 2630001, -1), (2630001, 2630002, 0)");
+
+            const string sDialog = "<cboBatchState>0</cboBatchState><cboCreatorName>H3X</cboCreatorName>";
+            var rs = mrsRun(oClientInfo, "BatchesStack", sDialog);
+            Assert.Equal(new[] { "Mahnlauf 26h3" }, gasColumn(rs, "BatchDesc"));
+            Assert.Equal(new[] { "2" }, gasColumn(rs, "Anzahl"));
+            rs = mrsRun(oClientInfo, "BatchesStack", sDialog + "<chkDetails>-1</chkDetails><cboSort>2</cboSort><txtDateFrom>01.01.2031</txtDateFrom>");
+            Assert.Equal(new[] { "K-26h3-1" }, gasColumn(rs, "CustomerNumber"));
+            Assert.Equal(new[] { "315" }, gasColumn(rs, "Amount"));
+
+            rs = mrsRun(oClientInfo, "SourceInfo", "<txtReminderSourceID>2630001</txtReminderSourceID>");
+            Assert.Equal(new[] { "RE-26h3-1", "RE-26h3-2" }, gasColumn(rs, "OpenItemNr"));
+            Assert.Equal(new[] { "x", "" }, gasColumn(rs, "CreateRem"));
+            Assert.Equal(new[] { "100", "200" }, gasColumn(rs, "Amount"));
+            Assert.Equal(new[] { "", "!" }, gasColumn(rs, "WaitSt"));
+            Assert.Equal("300,00", masGroupFooter(oClientInfo, "SourceInfo", "<txtReminderSourceID>2630001</txtReminderSourceID>", 2630001, out string sTitle)[10]);
+            Assert.Equal("K-26h3-1, Kunde M 26h3", sTitle);
+        }
+        finally { mDropReminderData(oClientInfo); }
+    }
+
+    static void mDropReminderData(ClientInfo oClientInfo)
+    {
+        Exec(oClientInfo, "DELETE FROM tdReminderSourcesPos WHERE ReminderID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdCollectionTypes WHERE CollectionTypeID='UEB26h3'");
+        Exec(oClientInfo, "DELETE FROM tdReminderSources WHERE ReminderID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdReminderBatches WHERE BatchID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdCustomers WHERE CustomerID BETWEEN 2630041 AND 2630059");
+        Exec(oClientInfo, "DELETE FROM tdAddresses WHERE AddressID BETWEEN 2630041 AND 2630059");
+    }
 }
