@@ -68,7 +68,7 @@ public class ReportRows26HRMCostCRMTests
         return a;
     }
 
-    static string[] masGroupFooter(ClientInfo oClientInfo, string sReport, string sDialog, int lGroup, out string sTitle)
+    static string[] masGroupFooter(ClientInfo oClientInfo, string sReport, string sDialog, object lGroup, out string sTitle)
     {
         var oRpt = goReport(oClientInfo, sReport);
         string sParams = "<DlgParams><REPORT>" + sReport + "</REPORT>" + sDialog + "<RptGroupValue>" + lGroup + "</RptGroupValue></DlgParams>";
@@ -255,5 +255,129 @@ public class ReportRows26HRMCostCRMTests
         Exec(oClientInfo, "DELETE FROM tdReminderBatches WHERE BatchID BETWEEN 2630001 AND 2630099");
         Exec(oClientInfo, "DELETE FROM tdCustomers WHERE CustomerID BETWEEN 2630041 AND 2630059");
         Exec(oClientInfo, "DELETE FROM tdAddresses WHERE AddressID BETWEEN 2630041 AND 2630059");
+    }
+
+    static string[] masColumnAt(Recordset rs, int lField)
+    {
+        var a = new System.Collections.Generic.List<string>();
+        for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) a.Add(rs[lField].sValue);
+        return a.ToArray();
+    }
+
+    // 123 cost center purchase statistics in 2031: two invoices (a position of the first one on
+    // cost center 2 of its own) and a credit note; per cost center and supplier, per product of a
+    // supplier, and per order by the order's or the positions' cost center.
+    [Fact]
+    public void CostCenterPurchaseReportsSumInvoicesAndCreditNotesPerCostCenter()
+    {
+        var oClientInfo = goSession();
+        mDropCostData(oClientInfo);
+        try
+        {
+            mMakeCostData(oClientInfo);
+            const string sPeriod = "<cboPeriodFrom>2031001</cboPeriodFrom><cboPeriodTo>2031012</cboPeriodTo>";
+            var rs = mrsRun(oClientInfo, "CostCenterSupplierStat", sPeriod);
+            Assert.Equal(new[] { "2630001", "2630001", "2630002" }, gasColumn(rs, "rptGroupValue"));
+            Assert.Equal(new[] { "L-26h3-1", "L-26h3-2", "L-26h3-1" }, gasColumn(rs, "SupplierNumber"));
+            Assert.Equal(new[] { "60", "50", "20" }, masColumnAt(rs, 4));
+            Assert.Equal("110,00", masGroupFooter(oClientInfo, "CostCenterSupplierStat", sPeriod, 2630001, out _)[2].Split(' ')[0]);
+
+            rs = mrsRun(oClientInfo, "CostCenterSupplierProdStat", sPeriod + "<txtSupplierID>2630001</txtSupplierID>");
+            Assert.Equal(new[] { "P-26h3-1", "P-26h3-2" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "60", "20" }, masColumnAt(rs, 4));
+
+            rs = mrsRun(oClientInfo, "CostCenterPurchaseOrders", sPeriod);
+            Assert.Equal(new[] { "B-26h3-1", "B-26h3-2", "B-26h3-3" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "100", "50", "-20" }, masColumnAt(rs, 7));
+            Assert.Equal(new[] { "119", "59,5", "-23,8" }, masColumnAt(rs, 8));
+            rs = mrsRun(oClientInfo, "CostCenterPurchaseOrders", sPeriod + "<chkUsePosCostCenter>-1</chkUsePosCostCenter>");
+            Assert.Equal(new[] { "B-26h3-1", "B-26h3-2", "B-26h3-1", "B-26h3-3" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "60", "50", "40", "-20" }, masColumnAt(rs, 9));
+        }
+        finally { mDropCostData(oClientInfo); }
+    }
+
+    // 123 cost journals of 2031 by group (a group takes in its subgroups' cost centers and objects
+    // when asked to) and cost type (only its accounts), and the project journal, per project and
+    // account or compact per project, the subproject PR26h3.1 under its main project when asked to.
+    [Fact]
+    public void CostJournalsFilterByGroupTreeAndCostTypeAndSumProjects()
+    {
+        var oClientInfo = goSession();
+        mDropCostData(oClientInfo);
+        try
+        {
+            mMakeCostData(oClientInfo);
+            const string sCenters = "<cboSorting>jc.BookingDate</cboSorting><cboCostCenterGroup>KG26h3</cboCostCenterGroup>";
+            var rs = mrsRun(oClientInfo, "CostCenterJournalMult", sCenters);
+            Assert.Equal(new[] { "2630002", "2630002" }, gasColumn(rs, "rptGroupValue"));
+            rs = mrsRun(oClientInfo, "CostCenterJournalMult", sCenters + "<chkSubGroups>-1</chkSubGroups>");
+            Assert.Equal(new[] { "2630001", "2630002", "2630002" }, gasColumn(rs, "rptGroupValue"));
+            Assert.Equal(new[] { "30,00", "10,00", "20,00" }, masGroupFooter(oClientInfo, "CostCenterJournalMult", sCenters + "<chkSubGroups>-1</chkSubGroups>", 2630002, out _).Skip(7));
+            rs = mrsRun(oClientInfo, "CostCenterJournalMult", sCenters + "<chkSubGroups>-1</chkSubGroups><txtAccountingCostType>2630001</txtAccountingCostType>");
+            Assert.Equal(new[] { "2634711", "2634711" }, gasColumn(rs, "AccountNumber"));
+
+            const string sObjects = "<cboView>Detail</cboView><cboSorting>jc.BookingDate</cboSorting><cboCostObjectiveGroup>OG26h3</cboCostObjectiveGroup>";
+            rs = mrsRun(oClientInfo, "CostObjectiveJournalMult", sObjects + "<chkSubGroups>-1</chkSubGroups>");
+            Assert.Equal(new[] { "2630001", "2630001", "2630002" }, gasColumn(rs, "rptGroupValue"));
+            Assert.Equal(new[] { "100,00", "10,00", "90,00" }, masGroupFooter(oClientInfo, "CostObjectiveJournalMult", sObjects + "<chkSubGroups>-1</chkSubGroups>", 2630001, out _).Skip(7));
+            Assert.Equal(new[] { "2630002" }, gasColumn(mrsRun(oClientInfo, "CostObjectiveJournalMult", sObjects), "rptGroupValue"));
+            rs = mrsRun(oClientInfo, "CostObjectiveJournalMult", "<cboView>Compact</cboView><cboCostObjectiveGroup>OG26h3U</cboCostObjectiveGroup><txtAccountingCostType>2630001</txtAccountingCostType>");
+            Assert.Equal(new[] { "100" }, gasColumn(rs, "SumDebitAmountInternal"));
+            Assert.Equal(new[] { "10" }, gasColumn(rs, "SumCreditAmountInternal"));
+
+            const string sProjects = "<txtProjectFromExt>PR26h3</txtProjectFromExt><txtProjectToExt>PR26h3.9</txtProjectToExt>";
+            rs = mrsRun(oClientInfo, "CostProjectJournalMult", "<cboView>Detail</cboView>" + sProjects);
+            Assert.Equal(new[] { "PR26h3_2634711", "PR26h3_2634711", "PR26h3.1_2634712" }, gasColumn(rs, "rptGroupValue"));
+            Assert.Equal(new[] { "100", "0", "30" }, gasColumn(rs, "DebitAmountInternal"));
+            Assert.Equal(new[] { "PR26h3_2634711", "PR26h3_2634711", "PR26h3_2634712" },
+                gasColumn(mrsRun(oClientInfo, "CostProjectJournalMult", "<cboView>Detail</cboView><chkSubProjectGroups>-1</chkSubProjectGroups>" + sProjects), "rptGroupValue"));
+            rs = mrsRun(oClientInfo, "CostProjectJournalMult", "<cboView>Compact</cboView>" + sProjects);
+            Assert.Equal(new[] { "PR26h3", "PR26h3.1" }, gasColumn(rs, "rptGroupValue"));
+            Assert.Equal(new[] { "100", "30" }, gasColumn(rs, "SumDebitAmountInternal"));
+            Assert.Equal(new[] { "10", "0" }, gasColumn(rs, "SumCreditAmountInternal"));
+        }
+        finally { mDropCostData(oClientInfo); }
+    }
+
+    static void mMakeCostData(ClientInfo oClientInfo)
+    {
+        Exec(oClientInfo, "INSERT INTO tdCostCenterGroups (CostCenterGroupName, CostCenterGroupTree) VALUES ('KG26h3', '26h3'), ('KG26h3U', '26h3.1')");
+        Exec(oClientInfo, "INSERT INTO tdCostCenter (CostCenterID, CostCenterNumber, CostCenterGroup) VALUES (2630001, 'KS-26h3-1', 'KG26h3U'), (2630002, 'KS-26h3-2', 'KG26h3')");
+        Exec(oClientInfo, "INSERT INTO tdCostObjectiveGroups (CostObjectiveGroupName, CostObjectiveGroupTree) VALUES ('OG26h3', '26h3'), ('OG26h3U', '26h3.1')");
+        Exec(oClientInfo, "INSERT INTO tdCostObjectives (CostObjectiveID, CostObjectiveNumber, CostObjectiveGroup) VALUES (2630001, 'KT-26h3-1', 'OG26h3U'), (2630002, 'KT-26h3-2', 'OG26h3')");
+        Exec(oClientInfo, "INSERT INTO tdImpersonalAccounts (AccountID, AccountNumber, AccountDesc) VALUES (2630001, '2634711', 'Material 26h3'), (2630002, '2634712', 'Reise 26h3')");
+        Exec(oClientInfo, "INSERT INTO tdAccountingCostTypeAccounts (CostTypeID, AccountID) VALUES (2630001, 2630001)");
+        Exec(oClientInfo, "INSERT INTO tdProjects (ProjectID, ProjectNumber, Matchcode) VALUES (2630001, 'PR26h3', 'Projekt 26h3'), (2630002, 'PR26h3.1', 'Teil 26h3')");
+        Exec(oClientInfo, "INSERT INTO tdBookingJournalCostAcc (JournalCostAccID, ImpersonalAccountID, CostCenter, CostObjective, ProjectID, DivisionNr, BookingDate, DebitAmountInternal, CreditAmountInternal) VALUES " +
+            "(2630001, 2630001, 2630001, 2630001, 2630001, 1, '2031-01-05', 100, 0), (2630002, 2630002, 2630002, 2630002, 2630002, 1, '2031-01-06', 30, 0), " +
+            "(2630003, 2630001, 2630002, 2630001, 2630001, 1, '2031-01-07', 0, 10)");
+        Exec(oClientInfo, "INSERT INTO tdAddresses (AddressID, Matchcode) VALUES (2630061, 'Lieferant A 26h3'), (2630062, 'Lieferant B 26h3')");
+        Exec(oClientInfo, "INSERT INTO tdSuppliers (SupplierID, SupplierNumber, AddressID) VALUES (2630001, 'L-26h3-1', 2630061), (2630002, 'L-26h3-2', 2630062)");
+        Exec(oClientInfo, "INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, Fincancials) VALUES (2630001, 'Rechnung 26h3', -1), (2630002, 'Gutschrift 26h3', 1)");
+        Exec(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode) VALUES (2630001, 'P-26h3-1', 'Schraube 26h3'), (2630002, 'P-26h3-2', 'Mutter 26h3')");
+        Exec(oClientInfo, "INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, OrderDate, BookingPeriod, DivisionNr, CostCenter, OrderSumGross, TaxSum, CurrUnit) VALUES " +
+            "(2630001, 'B-26h3-1', 2630001, 2630001, '2031-01-10', 2031001, 1, 2630001, 119, 19, 'EUR'), (2630002, 'B-26h3-2', 2630001, 2630002, '2031-02-10', 2031002, 1, 2630001, 59.5, 9.5, 'EUR'), " +
+            "(2630003, 'B-26h3-3', 2630002, 2630001, '2031-03-10', 2031003, 1, 2630002, 23.8, 3.8, 'EUR')");
+        Exec(oClientInfo, "INSERT INTO tdPurchaseOrderPos (OrderPosID, OrderID, ProductID, CostCenter, Turnover, InternalTurnover) VALUES " +
+            "(2630001, 2630001, 2630001, 0, 60, 60), (2630002, 2630001, 2630002, 2630002, 40, 40), (2630003, 2630002, 2630001, 0, 50, 50), (2630004, 2630003, 2630002, 0, 20, 20)");
+    }
+
+    static void mDropCostData(ClientInfo oClientInfo)
+    {
+        Exec(oClientInfo, "DELETE FROM tdPurchaseOrderPos WHERE OrderPosID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdPurchaseOrders WHERE OrderID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdProducts WHERE ProductID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdPurchaseOrderTypes WHERE OrderType BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdSuppliers WHERE SupplierID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdAddresses WHERE AddressID BETWEEN 2630061 AND 2630079");
+        Exec(oClientInfo, "DELETE FROM tdCostCenter WHERE CostCenterID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdBookingJournalCostAcc WHERE JournalCostAccID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdProjects WHERE ProjectID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdAccountingCostTypeAccounts WHERE CostTypeID=2630001");
+        Exec(oClientInfo, "DELETE FROM tdImpersonalAccounts WHERE AccountID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdCostObjectives WHERE CostObjectiveID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdCostObjectiveGroups WHERE CostObjectiveGroupName LIKE 'OG26h3%'");
+        Exec(oClientInfo, "DELETE FROM tdCostCenterGroups WHERE CostCenterGroupName LIKE 'KG26h3%'");
     }
 }
