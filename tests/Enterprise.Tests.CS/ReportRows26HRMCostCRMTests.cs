@@ -380,4 +380,96 @@ public class ReportRows26HRMCostCRMTests
         Exec(oClientInfo, "DELETE FROM tdCostObjectiveGroups WHERE CostObjectiveGroupName LIKE 'OG26h3%'");
         Exec(oClientInfo, "DELETE FROM tdCostCenterGroups WHERE CostCenterGroupName LIKE 'KG26h3%'");
     }
+
+    static string msRunCoverSheet(ClientInfo oClientInfo, string sReport, int lBatchID) =>
+        mrsRun(oClientInfo, sReport, "<txtBatchID>" + lBatchID + "</txtBatchID>")[0].sValue;
+
+    static dorrador.Sys.Tools.DynamicObject moBatchParams(int lBatchID, int lOutputType)
+    {
+        var oParams = new dorrador.Sys.Tools.DynamicObject();
+        oParams.set_Prop("OutputType", lOutputType);
+        oParams.set_Prop("BatchID", lBatchID);
+        oParams.set_Prop("BankAccountID", 2630001);
+        oParams.set_Prop("BookingDate", new System.DateTime(2031, 3, 1));
+        return oParams;
+    }
+
+    // 056/057 cover sheets of the files written for a batch through the batch event's rows: a
+    // supplier payment batch as a DTAUS file (two transfers of 100.10 and 20.00, the checksums of
+    // the payees' account numbers and bank codes), a debit advice batch as a DTAUS file, and a
+    // customer credit batch as a SEPA transfer. A payment in USD stops the DTAUS file, and its
+    // batch has no cover sheet.
+    [Fact]
+    public void PaymentBatchCoverSheetsSumTheFilesWrittenForTheBatch()
+    {
+        var oClientInfo = goSession();
+        mDropPaymentData(oClientInfo);
+        try
+        {
+            Exec(oClientInfo, "INSERT INTO tdBankAccounts (BankAccountID, BankAccountName, IBAN, BIC, BankNumber, AccountNumber) VALUES (2630001, 'Hausbank 26h3', 'DE89370400440532013000', 'COBADEFFXXX', '37040044', '532013000')");
+            Exec(oClientInfo, "INSERT INTO tdAddresses (AddressID, Name1) VALUES (2630081, 'Lieferant D 26h3'), (2630082, 'Kunde L 26h3')");
+            Exec(oClientInfo, "INSERT INTO tdSuppliers (SupplierID, SupplierNumber, AddressID) VALUES (2630081, 'L-26h3-D', 2630081)");
+            Exec(oClientInfo, "INSERT INTO tdBankDataS (BankDataID, SupplierID, BankNumber, BankAccountNumber, BankAccountOwner) VALUES (2630081, 2630081, '12030000', '202051', 'Lieferant D'), (2630082, 2630081, '50010517', '5400010', 'Lieferant D')");
+            Exec(oClientInfo, "INSERT INTO tdOpenItemsCredMain (OpenItemID, SupplierID, OpenItemNr) VALUES (2630081, 2630081, 'ER-26h3-1'), (2630082, 2630081, 'ER-26h3-2'), (2630083, 2630081, 'ER-26h3-3')");
+            Exec(oClientInfo, "INSERT INTO tdPaymentBatches (BatchID, BatchNumber, DueDate) VALUES (2630081, 'B26h3', '2031-03-02'), (2630082, 'B26h3USD', '2031-03-02')");
+            Exec(oClientInfo, "INSERT INTO tdPaymentBatchPos (PosID, BatchID, OpenItemID, SupplierBankID, PaymentDesc, CurrUnit, PaymentAmount) VALUES " +
+                "(2630081, 2630081, 2630081, 2630081, 'Rechnung $1', 'EUR', 100.10), (2630082, 2630081, 2630082, 2630082, '', 'EUR', 20), (2630083, 2630082, 2630083, 2630081, '', 'USD', 5)");
+            string sErr = "";
+            Assert.True(dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "PaymentProposal", "ProcessProposalBatch", "", moBatchParams(2630081, 1), ref sErr), oClientInfo.oErrors.sErrText());
+            string sSheet = msRunCoverSheet(oClientInfo, "DTAUSReport", 2630081);
+            Assert.Contains("Name der Diskette: B26h3<br>", sSheet);
+            Assert.Contains("Anzahl C Sätze: 2<br>", sSheet);
+            Assert.Contains("Summe EUR: 120,10<br>", sSheet);
+            Assert.Contains("Kontrollsumme Kontonummern: 5602061<br>", sSheet);
+            Assert.Contains("Kontrollsumme Bankleitzahlen: 62040517<br>", sSheet);
+            Assert.Contains("Einreicher BLZ/Kto: 37040044 / 0532013000<br>", sSheet);
+            Assert.False(dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "PaymentProposal", "ProcessProposalBatch", "", moBatchParams(2630082, 1), ref sErr));
+            Assert.Contains("Euro-Beträge", oClientInfo.oErrors.sErrText());
+            oClientInfo.oErrors.bClear();
+            string sInfo = "";
+            Assert.Equal(0, goReport(oClientInfo, "DTAUSReport").glGetRptPageCount(oClientInfo, "<DlgParams><txtBatchID>2630082</txtBatchID></DlgParams>", ref sInfo));
+
+            Exec(oClientInfo, "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (2630082, 'K-26h3-L', 2630082)");
+            Exec(oClientInfo, "INSERT INTO tdBankData (BankDataID, CustomerID, BankIBAN, BankBIC, BankNumber, BankAccountNumber, BankAccountOwner, DebitAdviceAllowed, BankCollection, DefaultBank) VALUES " +
+                "(2630082, 2630082, 'DE02120300000000202051', 'BYLADEM1001', '12030000', '202051', 'Kunde L', -1, -1, -1)");
+            Exec(oClientInfo, "INSERT INTO tdOpenItemsDebtMain (OpenItemID, OpenItemNr, CustomerID, AddressID, CurrUnit) VALUES (2630081, 'RE-26h3-L1', 2630082, 2630082, 'EUR'), (2630082, 'RE-26h3-L2', 2630082, 2630082, 'EUR'), (2630083, 'GS-26h3-L3', 2630082, 2630082, 'EUR')");
+            Exec(oClientInfo, "INSERT INTO tdDebitAdviceBatches (BatchID, BatchNumber, DueDate) VALUES (2630081, 'LS26h3', '2031-03-02')");
+            Exec(oClientInfo, "INSERT INTO tdDebitAdviceBatchPos (PosID, BatchID, OpenItemID, CustomerBankID, DebitAdviceDesc, CurrUnit, DebitAdviceAmount) VALUES " +
+                "(2630081, 2630081, 2630081, 2630082, 'Rechnung $1', 'EUR', 119), (2630082, 2630081, 2630082, 2630082, 'Rechnung $1', 'EUR', 59.5)");
+            Assert.True(dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "DebitAdviceProposal", "ProcessProposalBatch", "", moBatchParams(2630081, 1), ref sErr), oClientInfo.oErrors.sErrText());
+            sSheet = msRunCoverSheet(oClientInfo, "DTAUSDAReport", 2630081);
+            Assert.Contains("Sammeleinziehungsauftrag", sSheet);
+            Assert.Contains("Anzahl C Sätze: 2<br>", sSheet);
+            Assert.Contains("Summe EUR: 178,50<br>", sSheet);
+            Assert.Contains("Kontrollsumme Bankleitzahlen: 24060000<br>", sSheet);
+
+            Exec(oClientInfo, "INSERT INTO tdPaymentDebtBatches (BatchID, BatchNumber, DueDate) VALUES (2630081, 'GS26h3', '2031-03-03')");
+            Exec(oClientInfo, "INSERT INTO tdPaymentDebtBatchPos (PosID, BatchID, OpenItemID, CustomerBankID, PaymentDesc, CurrUnit, PaymentAmount) VALUES (2630081, 2630081, 2630083, 2630082, 'Gutschrift $1', 'EUR', -50)");
+            Assert.True(dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "PaymentDebtProposal", "ProcessProposalBatch", "", moBatchParams(2630081, 2), ref sErr), oClientInfo.oErrors.sErrText());
+            sSheet = msRunCoverSheet(oClientInfo, "SEPAPaymentReportDebt", 2630081);
+            Assert.Contains("Name der Diskette: GS26h3<br>", sSheet);
+            Assert.Contains("Anzahl überweisungen: 1<br>", sSheet);
+            Assert.Contains("Summe der Beträge (EUR): 50,00", sSheet);
+            Assert.Contains("IBAN des Absenders: DE89370400440532013000<br>", sSheet);
+        }
+        finally { mDropPaymentData(oClientInfo); }
+    }
+
+    static void mDropPaymentData(ClientInfo oClientInfo)
+    {
+        Exec(oClientInfo, "DELETE FROM tdPaymentDebtBatchPos WHERE BatchID=2630081");
+        Exec(oClientInfo, "DELETE FROM tdPaymentDebtBatches WHERE BatchID=2630081");
+        Exec(oClientInfo, "DELETE FROM tdDebitAdviceBatchPos WHERE BatchID=2630081");
+        Exec(oClientInfo, "DELETE FROM tdDebitAdviceBatches WHERE BatchID=2630081");
+        Exec(oClientInfo, "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID BETWEEN 2630081 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdBankData WHERE BankDataID=2630082");
+        Exec(oClientInfo, "DELETE FROM tdCustomers WHERE CustomerID=2630082");
+        Exec(oClientInfo, "DELETE FROM tdPaymentBatchPos WHERE BatchID IN (2630081, 2630082)");
+        Exec(oClientInfo, "DELETE FROM tdPaymentBatches WHERE BatchID IN (2630081, 2630082)");
+        Exec(oClientInfo, "DELETE FROM tdOpenItemsCredMain WHERE OpenItemID BETWEEN 2630081 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdBankDataS WHERE BankDataID BETWEEN 2630081 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdSuppliers WHERE SupplierID=2630081");
+        Exec(oClientInfo, "DELETE FROM tdAddresses WHERE AddressID BETWEEN 2630081 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdBankAccounts WHERE BankAccountID=2630001");
+    }
 }
