@@ -136,18 +136,22 @@ public class ReportRows26HRMCostCRMTests
             Assert.Equal("Adler 26h3", sTitle);
             Assert.Equal(new[] { "M-26h3-1" }, gasColumn(mrsRun(oClientInfo, "HiringTimes", sDialog + "<cboStatus>2</cboStatus>"), "EmployeeNumber"));
 
-            rs = mrsRun(oClientInfo, "HiringTimesTimeModel", sDialog);
-            Assert.Equal(new[] { "4", "1,5", "2" }, gasColumn(rs, "SUMAmount"));
-            Assert.Equal(new[] { "8,00", "4,00", "0,00" }, gasColumn(rs, "EmployeeTimeModelID"));
-            Assert.Equal(new[] { "-4", "-2,5", "2" }, gasColumn(rs, "Diff"));
+            // By day (order 3): Anna's Monday, Bernd's Monday (no time model), Anna's Tuesday.
+            rs = mrsRun(oClientInfo, "HiringTimesTimeModel", sDialog.Replace("<cboGroup>1</cboGroup><cboOrder>1</cboOrder>", "<cboGroup>0</cboGroup><cboOrder>3</cboOrder>"));
+            Assert.Equal(new[] { "M-26h3-1", "M-26h3-2", "M-26h3-1" }, gasColumn(rs, "EmployeeNumber"));
+            Assert.Equal(new[] { "4", "2", "1,5" }, gasColumn(rs, "SUMAmount"));
+            Assert.Equal(new[] { "8,00", "0,00", "4,00" }, gasColumn(rs, "EmployeeTimeModelID"));
+            Assert.Equal(new[] { "-4", "2", "-2,5" }, gasColumn(rs, "Diff"));
             // Worked 5.5 h against 12 h on those days, and against the 56 h of March's 5 Mondays and 4 Tuesdays.
             Assert.Equal(new[] { "5,50", "12,00", "-6,50", "-50,50" }, masGroupFooter(oClientInfo, "HiringTimesTimeModel", sDialog, 2630011, out sTitle).Skip(3));
             Assert.Contains("56,00", sTitle);
 
             const string sPeriod = "<cboGroup>1</cboGroup><cboOrder>1</cboOrder><cboPeriod>2019003</cboPeriod>";
             rs = mrsRun(oClientInfo, "PersonalCalculationResults", sPeriod);
-            Assert.Equal(new[] { "M-26h3-1", "M-26h3-1", "M-26h3-2" }, gasColumn(rs, "EmployeeNumber"));
-            Assert.Equal(new[] { "200", "50", "144" }, gasColumn(rs, "Incoming"));
+            // Ordered by employee only: an employee's two results may come in either order.
+            var asRows = new System.Collections.Generic.List<string>();
+            for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) asRows.Add(rs["EmployeeNumber"].sValue + " " + rs["TimeTypeDesc"].sValue + " " + rs["Incoming"].sValue);
+            Assert.Equal(new[] { "M-26h3-1 Fahrt 26h3 50", "M-26h3-1 Montage 26h3 200", "M-26h3-2 Montage 26h3 144" }, asRows.Take(2).OrderBy(x => x).Concat(asRows.Skip(2)));
             Assert.Equal(new[] { "12,50", "250,00" }, masGroupFooter(oClientInfo, "PersonalCalculationResults", sPeriod, 2630011, out sTitle).Skip(4));
         }
         finally { mDropHRMData(oClientInfo); }
@@ -155,7 +159,7 @@ public class ReportRows26HRMCostCRMTests
 
     // 124 CRM lists on three leads of 2031: A (open, due in 2031, two competitors), B (lost to
     // competitor X after its transfer to a partner, overdue since 10.01.2026, one competitor) and
-    // C (no competitor, no due date).
+    // C (no competitor, no due date, no transfer).
     [Fact]
     public void CrmListsCountCompetitorsShowDueAndLostLeads()
     {
@@ -188,6 +192,19 @@ public class ReportRows26HRMCostCRMTests
             Assert.Equal(new[] { "", (System.DateTime.Today - new System.DateTime(2026, 1, 10)).Days.ToString() }, gasColumn(rs, "DueDays"));
             Assert.Equal(new[] { "L-26h3-A" }, gasColumn(mrsRun(oClientInfo, "DueDateList", sDue + "<chkShowOpen>-1</chkShowOpen>"), "LeadNumber"));
 
+            // The partner's leads and a lead's transfers, with the partner's result of the transfer.
+            rs = mrsRun(oClientInfo, "PartnerLeads", "<txtPartnerID>2630001</txtPartnerID>");
+            Assert.Equal(new[] { "L-26h3-B" }, gasColumn(rs, "LeadNumber"));
+            Assert.Equal(new[] { "offen" }, gasColumn(rs, "Ergebnis"));
+            rs = mrsRun(oClientInfo, "Leadhistory", s2031 + "<cboOrder>L.LeadNumber</cboOrder>");
+            Assert.Equal(new[] { "L-26h3-B" }, gasColumn(rs, "Leadnummer"));
+            Assert.Equal(new[] { "Partner 26h3" }, gasColumn(rs, "Partner"));
+            // The change log of 2031 takes the lead transferred then, with its loss and transfer.
+            rs = mrsRun(oClientInfo, "LeadChangeLog", "<txtDateFrom>01.01.2031</txtDateFrom><txtDateTo>31.12.2031</txtDateTo>");
+            Assert.Equal(new[] { "2630002" }, gasColumn(rs, "RptGroupValue"));
+            rs.MoveFirst();
+            Assert.Contains("<td>Wettbewerb X 26h3</td>", rs["ShowContent"].sValue);
+            Assert.Contains("<td>05.03.2031</td><td>Partner 26h3</td>", rs["ShowContent"].sValue);
             rs = mrsRun(oClientInfo, "LostLeads", s2031);
             Assert.Equal(new[] { "L-26h3-B" }, gasColumn(rs, "Leadnummer"));
             Assert.Equal(new[] { "Partner 26h3" }, gasColumn(rs, "Partner"));
@@ -330,6 +347,8 @@ public class ReportRows26HRMCostCRMTests
             rs = mrsRun(oClientInfo, "CostProjectJournalMult", "<cboView>Detail</cboView>" + sProjects);
             Assert.Equal(new[] { "PR26h3_2634711", "PR26h3_2634711", "PR26h3.1_2634712" }, gasColumn(rs, "rptGroupValue"));
             Assert.Equal(new[] { "100", "0", "30" }, gasColumn(rs, "DebitAmountInternal"));
+            Assert.Equal(new[] { "BL-26h3-1", "BL-26h3-3", "BL-26h3-2" }, gasColumn(rs, "DocumentNumber"));
+            Assert.Equal(new[] { "2634712", "2634712", "2634711" }, gasColumn(rs, "ContraAccountNumber"));
             Assert.Equal(new[] { "PR26h3_2634711", "PR26h3_2634711", "PR26h3_2634712" },
                 gasColumn(mrsRun(oClientInfo, "CostProjectJournalMult", "<cboView>Detail</cboView><chkSubProjectGroups>-1</chkSubProjectGroups>" + sProjects), "rptGroupValue"));
             rs = mrsRun(oClientInfo, "CostProjectJournalMult", "<cboView>Compact</cboView>" + sProjects);
@@ -349,9 +368,12 @@ public class ReportRows26HRMCostCRMTests
         Exec(oClientInfo, "INSERT INTO tdImpersonalAccounts (AccountID, AccountNumber, AccountDesc) VALUES (2630001, '2634711', 'Material 26h3'), (2630002, '2634712', 'Reise 26h3')");
         Exec(oClientInfo, "INSERT INTO tdAccountingCostTypeAccounts (CostTypeID, AccountID) VALUES (2630001, 2630001)");
         Exec(oClientInfo, "INSERT INTO tdProjects (ProjectID, ProjectNumber, Matchcode) VALUES (2630001, 'PR26h3', 'Projekt 26h3'), (2630002, 'PR26h3.1', 'Teil 26h3')");
-        Exec(oClientInfo, "INSERT INTO tdBookingJournalCostAcc (JournalCostAccID, ImpersonalAccountID, CostCenter, CostObjective, ProjectID, DivisionNr, BookingDate, DebitAmountInternal, CreditAmountInternal) VALUES " +
-            "(2630001, 2630001, 2630001, 2630001, 2630001, 1, '2031-01-05', 100, 0), (2630002, 2630002, 2630002, 2630002, 2630002, 1, '2031-01-06', 30, 0), " +
-            "(2630003, 2630001, 2630002, 2630001, 2630001, 1, '2031-01-07', 0, 10)");
+        Exec(oClientInfo, "INSERT INTO tdBookingJournalPos (PosID, AccountType, AccountID, ContraAccountType, ContraAccountID, DivisionNr, BookingDate, DocumentNumber, DebitAmountInternal, CreditAmountInternal) VALUES " +
+            "(2630001, 1, 2630001, 1, 2630002, 1, '2031-01-05', 'BL-26h3-1', 100, NULL), (2630002, 1, 2630002, 1, 2630001, 1, '2031-01-06', 'BL-26h3-2', 30, NULL), " +
+            "(2630003, 1, 2630001, 1, 2630002, 1, '2031-01-07', 'BL-26h3-3', NULL, 10)");
+        Exec(oClientInfo, "INSERT INTO tdBookingJournalCostAcc (JournalCostAccID, JournalPosID, ImpersonalAccountID, CostCenter, CostObjective, ProjectID, DivisionNr, BookingDate, DebitAmountInternal, CreditAmountInternal) VALUES " +
+            "(2630001, 2630001, 2630001, 2630001, 2630001, 2630001, 1, '2031-01-05', 100, 0), (2630002, 2630002, 2630002, 2630002, 2630002, 2630002, 1, '2031-01-06', 30, 0), " +
+            "(2630003, 2630003, 2630001, 2630002, 2630001, 2630001, 1, '2031-01-07', 0, 10)");
         Exec(oClientInfo, "INSERT INTO tdAddresses (AddressID, Matchcode) VALUES (2630061, 'Lieferant A 26h3'), (2630062, 'Lieferant B 26h3')");
         Exec(oClientInfo, "INSERT INTO tdSuppliers (SupplierID, SupplierNumber, AddressID) VALUES (2630001, 'L-26h3-1', 2630061), (2630002, 'L-26h3-2', 2630062)");
         Exec(oClientInfo, "INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, Fincancials) VALUES (2630001, 'Rechnung 26h3', -1), (2630002, 'Gutschrift 26h3', 1)");
@@ -373,6 +395,7 @@ public class ReportRows26HRMCostCRMTests
         Exec(oClientInfo, "DELETE FROM tdAddresses WHERE AddressID BETWEEN 2630061 AND 2630079");
         Exec(oClientInfo, "DELETE FROM tdCostCenter WHERE CostCenterID BETWEEN 2630001 AND 2630099");
         Exec(oClientInfo, "DELETE FROM tdBookingJournalCostAcc WHERE JournalCostAccID BETWEEN 2630001 AND 2630099");
+        Exec(oClientInfo, "DELETE FROM tdBookingJournalPos WHERE PosID BETWEEN 2630001 AND 2630099");
         Exec(oClientInfo, "DELETE FROM tdProjects WHERE ProjectID BETWEEN 2630001 AND 2630099");
         Exec(oClientInfo, "DELETE FROM tdAccountingCostTypeAccounts WHERE CostTypeID=2630001");
         Exec(oClientInfo, "DELETE FROM tdImpersonalAccounts WHERE AccountID BETWEEN 2630001 AND 2630099");
