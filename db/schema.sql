@@ -2683,14 +2683,16 @@ ALTER TABLE tdDebitAdviceBatchPos ADD COLUMN IF NOT EXISTS MailID integer;
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Communication1 varchar(100), ADD COLUMN IF NOT EXISTS Communication2 varchar(100),
   ADD COLUMN IF NOT EXISTS Communication3 varchar(100), ADD COLUMN IF NOT EXISTS Communication4 varchar(100);
 CREATE TABLE IF NOT EXISTS tdPaymentDebtBaseData (BaseDataName varchar(100), DivisionNr integer, BaseDataValue varchar(255), PRIMARY KEY (BaseDataName, DivisionNr));
--- 056's DTAUS files of a debit advice and a payment batch (output type 1) and the DTAUS and SEPA batch reports
+-- 056's DTAUS files of a debit advice, a payment and a customer credit batch (output type 1) and the DTAUS and SEPA batch reports
 -- (sParams txtBatchID).
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('DebitAdviceProposal', 'ProcessProposalBatch', 1, 56, 4, 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSDA'),
-  ('PaymentProposal', 'ProcessProposalBatch', 1, 56, 4, 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUS');
+  ('PaymentProposal', 'ProcessProposalBatch', 1, 56, 4, 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUS'),
+  ('PaymentDebtProposal', 'ProcessProposalBatch', 1, 56, 4, 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSDebt');
 INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
   ('DTAUSReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'DTAUSReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSReport'),
   ('DTAUSDAReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'DTAUSDAReport', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSDAReport'),
+  ('DTAUSReportDebt', 'dorrador.BusinessTasks.Accounting.PaymentProposal', 'DTAUSReportDebt', 'dorrador.BusinessTasks.Accounting.PaymentProposal.DTAUSReportDebt'),
   ('SEPAPaymentReport', 'dorrador.BusinessTasks.Accounting.PaymentSEPA', 'SEPAPaymentReport', 'dorrador.BusinessTasks.Accounting.PaymentSEPA.SEPAPaymentReport'),
   ('SEPAPaymentReportDebt', 'dorrador.BusinessTasks.Accounting.PaymentSEPA', 'SEPAPaymentReportDebt', 'dorrador.BusinessTasks.Accounting.PaymentSEPA.SEPAPaymentReportDebt')
   ON CONFLICT DO NOTHING;

@@ -106,6 +106,9 @@ public class ReportRows26HRMCostCRMTests
             Assert.Equal(new[] { "V-26h3-1", "V-26h3-2" }, gasColumn(rs, "BatchNumber"));
             rs.MoveFirst();
             Assert.Equal(new[] { "5", "2", "0", "1", "1" }, new[] { rs[9].sValue, rs[10].sValue, rs[11].sValue, rs[12].sValue, rs[13].sValue });
+            rs = mrsRun(oClientInfo, "EmployeeStates", "<cboGroup>1</cboGroup><cboOrder>1</cboOrder>" + sPSA);
+            rs.MoveFirst();
+            Assert.Equal(new[] { "2630001", "5", "2", "0", "1", "1" }, new[] { rs[0].sValue, rs[10].sValue, rs[11].sValue, rs[12].sValue, rs[13].sValue, rs[14].sValue });
             rs = mrsRun(oClientInfo, "EmployeeCheck", "<cboGroup>0</cboGroup><cboOrder>3</cboOrder>" + sPSA);
             Assert.Equal(new[] { "Adler26h3", "Berg26h3", "Claus26h3" }, gasColumn(rs, "Name2"));
             Assert.Equal(new[] { "gleich mit:2630012", "gleich mit:2630011", "Leer !" }, gasColumn(rs, "BfaNumber"));
@@ -420,7 +423,7 @@ public class ReportRows26HRMCostCRMTests
     // 056/057 cover sheets of the files written for a batch through the batch event's rows: a
     // supplier payment batch as a DTAUS file (two transfers of 100.10 and 20.00, the checksums of
     // the payees' account numbers and bank codes), a debit advice batch as a DTAUS file, and a
-    // customer credit batch as a SEPA transfer. A payment in USD stops the DTAUS file, and its
+    // customer credit batch as a DTAUS file and as a SEPA transfer. A payment in USD stops the DTAUS file, and its
     // batch has no cover sheet.
     [Fact]
     public void PaymentBatchCoverSheetsSumTheFilesWrittenForTheBatch()
@@ -466,8 +469,15 @@ public class ReportRows26HRMCostCRMTests
             Assert.Contains("Summe EUR: 178,50<br>", sSheet);
             Assert.Contains("Kontrollsumme Bankleitzahlen: 24060000<br>", sSheet);
 
-            Exec(oClientInfo, "INSERT INTO tdPaymentDebtBatches (BatchID, BatchNumber, DueDate) VALUES (2630081, 'GS26h3', '2031-03-03')");
-            Exec(oClientInfo, "INSERT INTO tdPaymentDebtBatchPos (PosID, BatchID, OpenItemID, CustomerBankID, PaymentDesc, CurrUnit, PaymentAmount) VALUES (2630081, 2630081, 2630083, 2630082, 'Gutschrift $1', 'EUR', -50)");
+            Exec(oClientInfo, "INSERT INTO tdPaymentDebtBatches (BatchID, BatchNumber, DueDate) VALUES (2630081, 'GS26h3', '2031-03-03'), (2630082, 'GS26h3D', '2031-03-03')");
+            Exec(oClientInfo, "INSERT INTO tdPaymentDebtBatchPos (PosID, BatchID, OpenItemID, CustomerBankID, PaymentDesc, CurrUnit, PaymentAmount) VALUES " +
+                "(2630081, 2630081, 2630083, 2630082, 'Gutschrift $1', 'EUR', -50), (2630082, 2630082, 2630083, 2630082, 'Gutschrift $1', 'EUR', -50)");
+            Assert.True(dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "PaymentDebtProposal", "ProcessProposalBatch", "", moBatchParams(2630082, 1), ref sErr), oClientInfo.oErrors.sErrText());
+            sSheet = msRunCoverSheet(oClientInfo, "DTAUSReportDebt", 2630082);
+            Assert.Contains("Name der Diskette: GS26h3D<br>", sSheet);
+            Assert.Contains("Anzahl C Sätze: 1<br>", sSheet);
+            Assert.Contains("Summe EUR: 50,00<br>", sSheet);
+            Assert.Contains("Kontrollsumme Bankleitzahlen: 12030000<br>", sSheet);
             Assert.True(dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "PaymentDebtProposal", "ProcessProposalBatch", "", moBatchParams(2630081, 2), ref sErr), oClientInfo.oErrors.sErrText());
             sSheet = msRunCoverSheet(oClientInfo, "SEPAPaymentReportDebt", 2630081);
             Assert.Contains("Name der Diskette: GS26h3<br>", sSheet);
@@ -480,8 +490,8 @@ public class ReportRows26HRMCostCRMTests
 
     static void mDropPaymentData(ClientInfo oClientInfo)
     {
-        Exec(oClientInfo, "DELETE FROM tdPaymentDebtBatchPos WHERE BatchID=2630081");
-        Exec(oClientInfo, "DELETE FROM tdPaymentDebtBatches WHERE BatchID=2630081");
+        Exec(oClientInfo, "DELETE FROM tdPaymentDebtBatchPos WHERE BatchID IN (2630081, 2630082)");
+        Exec(oClientInfo, "DELETE FROM tdPaymentDebtBatches WHERE BatchID IN (2630081, 2630082)");
         Exec(oClientInfo, "DELETE FROM tdDebitAdviceBatchPos WHERE BatchID=2630081");
         Exec(oClientInfo, "DELETE FROM tdDebitAdviceBatches WHERE BatchID=2630081");
         Exec(oClientInfo, "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID BETWEEN 2630081 AND 2630099");
