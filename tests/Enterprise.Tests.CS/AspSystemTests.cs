@@ -232,6 +232,8 @@ public class AspSystemTests : IClassFixture<AspSystemTests.WebApp>
             moHost.Kill();
             moHost.WaitForExit();
             Directory.Delete(msRoot, true);
+            // The rows name this test assembly, which the web application does not hold.
+            DataMethods2.glDBDelete(goSession(), "tsSysEvents", "BusinessTaskFullName='AspSystemTestsLists'");
         }
     }
 }
