@@ -2280,7 +2280,7 @@ CREATE TABLE IF NOT EXISTS tdResourcePlanningAllocation (PlanningID integer, Pla
   ResourceMasterID integer NOT NULL DEFAULT 0, State integer NOT NULL DEFAULT 0, Priority integer, AllocationReminderDate timestamp,
   PRIMARY KEY (PlanningID, PlanningAllocationID));
 CREATE TABLE IF NOT EXISTS tdComponents (ComponentID integer PRIMARY KEY, DescriptionText varchar(255), DrawingNumber varchar(100),
-  CreationDate timestamp, ChangeDate timestamp, ChangeReason varchar(255));
+  CreationDate timestamp, ChangeDate timestamp, ChangeReason varchar(255), ComponentNumber varchar(50));
 ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS ComponentID integer NOT NULL DEFAULT 0;
 -- The time models (their entries are in section 021's tdTimeModelEntries) that a resource has
 -- itself or takes from its resource type.
@@ -2961,7 +2961,9 @@ ALTER TABLE tdWorkProcesses ADD COLUMN IF NOT EXISTS WorkProcessNumber varchar(5
 -- 052's work processes hold the resources they use (042's report lists them per resource)
 CREATE TABLE IF NOT EXISTS tdWorkProcessResources (WorkProcessID integer NOT NULL, ResourceID integer NOT NULL, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   ResourceGroupID integer NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdComponentTimeTypes (ComponentTimeTypeID integer PRIMARY KEY, TimeDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdComponentTimeTypes (ComponentTimeTypeID integer PRIMARY KEY, TimeDesc varchar(100),
+  IsFixedAll smallint NOT NULL DEFAULT 0, IsFixedPerProcess smallint NOT NULL DEFAULT 0, IsTimePerUnit smallint NOT NULL DEFAULT 0,
+  IsCalculated smallint NOT NULL DEFAULT 0, TimeCalculation varchar(255), BaseTimeUnit varchar(20));
 ALTER TABLE tdResourcePlannings ADD COLUMN IF NOT EXISTS IsReadOnly smallint NOT NULL DEFAULT 0;
 -- The calendar allocations of a planning (121 Planning.bDelete removes them with the planning).
 CREATE TABLE IF NOT EXISTS tdResourceAllocation (AllocationID integer PRIMARY KEY, AllocationPlanID integer NOT NULL DEFAULT 0,
@@ -3376,6 +3378,25 @@ ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS Unit integer NOT NULL DEFAULT 0
 -- 138 inventory reports: an inventory's division and memo, a position's count date and counter
 ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS DivisionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Memo text;
 ALTER TABLE tdInventoryPos ADD COLUMN IF NOT EXISTS CountDate timestamp, ADD COLUMN IF NOT EXISTS CountUser varchar(50);
+-- A supplier's order number of one variant of a product (the counting list's all-variants mode).
+CREATE TABLE IF NOT EXISTS tdProductSupplierVariants (ProductID integer NOT NULL, VariantID integer NOT NULL, SupplierID integer NOT NULL DEFAULT 0,
+  ProductPurchaseNumber varchar(100));
+-- Issue 26's inventory 26f of P-26f3 (variants rot 26f, blau 26f; main supplier 26600001 orders it as
+-- LN-26f3, the red one as LN-26f3-rot).
+INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, BaseUnit, MainSupplier) VALUES (26600003, 'P-26f3', 'Kappe 26f', 'Stk', 26600001)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductVariants (VariantID, ProductID, VariantDesc) VALUES (26600001, 26600003, 'rot 26f'), (26600002, 26600003, 'blau 26f')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductSuppliers (ProductID, SupplierID, ProductPurchaseNumber) SELECT 26600003, 26600001, 'LN-26f3'
+  WHERE NOT EXISTS (SELECT 1 FROM tdProductSuppliers WHERE ProductID=26600003);
+INSERT INTO tdProductSupplierVariants (ProductID, VariantID, SupplierID, ProductPurchaseNumber) SELECT 26600003, 26600001, 26600001, 'LN-26f3-rot'
+  WHERE NOT EXISTS (SELECT 1 FROM tdProductSupplierVariants WHERE ProductID=26600003);
+INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID) VALUES (26600001, 'Lager 26f', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdInventory (InventoryID, InventoryDesc, CountDate, WarehouseID) VALUES (26600001, 'Inventur 26f', '2037-12-30', 26600001) ON CONFLICT DO NOTHING;
+INSERT INTO tdInventoryPos (PosID, InventoryID, InventoryPosID, ProductID, WarehouseID, BalanceSystem, Unit) VALUES
+  (26600001, 26600001, 1, 26600003, 26600001, 5, 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdInventoryPosVariant (PosID, PosVariantID, VariantID, BalanceSystem) SELECT 26600001, 26600001, 26600001, 3
+  WHERE NOT EXISTS (SELECT 1 FROM tdInventoryPosVariant WHERE PosID=26600001);
 INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID) VALUES (26500001, 'Lager 26b', 0) ON CONFLICT DO NOTHING;
 INSERT INTO tdInventory (InventoryID, InventoryDesc, CountDate, WarehouseID, DivisionID, Memo, IsClosed, CloseDate) VALUES
   (26500001, 'Inventur 26b', '2019-12-30', 26500001, 1, 'Jahresinventur 26b', -1, '2019-12-31') ON CONFLICT DO NOTHING;
@@ -4460,6 +4481,34 @@ INSERT INTO tdWorkProcessResources (WorkProcessID, ResourceID, Quantity)
   WHERE NOT EXISTS (SELECT 1 FROM tdWorkProcessResources WHERE WorkProcessID=26500001);
 INSERT INTO tdComponents (ComponentID, DescriptionText) VALUES (26500001, 'Stückliste 26b') ON CONFLICT DO NOTHING;
 INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentID) VALUES (26500001, 3, 26500001, 26500001) ON CONFLICT DO NOTHING;
+-- The times of a work process and of its resources, each of a time type (fixed, per process or per
+-- piece), that the work-process bills of materials (ManufacturingComponents) sum.
+CREATE TABLE IF NOT EXISTS tdWorkProcessTimes (WorkProcessTimeID integer PRIMARY KEY, WorkProcessID integer NOT NULL DEFAULT 0,
+  TimeTypeID integer NOT NULL DEFAULT 0, BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0, CostTypeID integer NOT NULL DEFAULT 0,
+  WagePerTime numeric(19,4) NOT NULL DEFAULT 0, WageTimeUnit varchar(20));
+CREATE TABLE IF NOT EXISTS tdWorkProcessResourceTimes (WorkProcessResourceTimeID integer PRIMARY KEY, WorkProcessID integer NOT NULL DEFAULT 0,
+  ResourceID integer NOT NULL DEFAULT 0, TimeTypeID integer NOT NULL DEFAULT 0, BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0,
+  CostTypeID integer NOT NULL DEFAULT 0, WagePerTime numeric(19,4) NOT NULL DEFAULT 0, WageTimeUnit varchar(20));
+-- Issue 26's bill S-26f1 (product P-26f1): 4 pieces of P-26f2 and work process AG-26f1 (milling on
+-- resource Fräse 26f) with a fixed time of 60 s, 10 s a process and 5 s a piece, and 2 s a piece on
+-- the resource; bill S-26f2 holds P-26f2 alone.
+INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, BaseUnit) VALUES (26600001, 'P-26f1', 'Gehäuse 26f', 'Stk'),
+  (26600002, 'P-26f2', 'Schraube 26f', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponents (ComponentID, ComponentNumber, DescriptionText, ProductID, ComponentUnit, BaseUnit) VALUES
+  (26600001, 'S-26f1', 'Gehäuse 26f', 26600001, 'Stk', 'Stk'), (26600002, 'S-26f2', 'Schrauben 26f', 26600002, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkProcesses (WorkProcessID, WorkProcessNumber, Name1) VALUES (26600001, 'AG-26f1', 'Fräsen 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdResources (ResourceID, ResourceDesc) VALUES (26600001, 'Fräse 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkProcessResources (WorkProcessID, ResourceID, Quantity) SELECT 26600001, 26600001, 1
+  WHERE NOT EXISTS (SELECT 1 FROM tdWorkProcessResources WHERE WorkProcessID=26600001);
+INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ComponentPosTypeID, ReferenceKeyID, PosIndex, Quantity, ComponentPosUnit, BaseUnit) VALUES
+  (26600001, 26600001, 2, 26600002, 1, 4, 'Stk', 'Stk'), (26600002, 26600001, 3, 26600001, 2, 1, 'Stk', 'Stk'),
+  (26600003, 26600002, 2, 26600002, 1, 1, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponentTimeTypes (ComponentTimeTypeID, TimeDesc, IsFixedAll, IsFixedPerProcess, IsTimePerUnit) VALUES
+  (26600001, 'Rüsten 26f', -1, 0, 0), (26600002, 'Prozess 26f', 0, -1, 0), (26600003, 'Stück 26f', 0, 0, -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkProcessTimes (WorkProcessTimeID, WorkProcessID, TimeTypeID, BaseTimeValue) VALUES (26600001, 26600001, 26600001, 60),
+  (26600002, 26600001, 26600002, 10), (26600003, 26600001, 26600003, 5) ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkProcessResourceTimes (WorkProcessResourceTimeID, WorkProcessID, ResourceID, TimeTypeID, BaseTimeValue) VALUES
+  (26600001, 26600001, 26600001, 26600003, 2) ON CONFLICT DO NOTHING;
 ALTER TABLE tdComponentPosTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(100);
 INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (9421, 'PA-9421', 9381, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
 INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,
@@ -4812,6 +4861,21 @@ CREATE TABLE IF NOT EXISTS tdPOSOpenItemPayments (OpenItemID integer NOT NULL, P
 CREATE TABLE IF NOT EXISTS tdPOSClose (CloseID integer PRIMARY KEY, PointOfSaleID integer NOT NULL DEFAULT 0, CloseDate timestamp,
   EmployeeID integer, CloseNumber integer);
 CREATE TABLE IF NOT EXISTS tdPOSCloseSalesOrders (CloseID integer NOT NULL, OrderID integer NOT NULL);
+-- A closing's amounts per payment condition and currency: the till's, the counted and the removed.
+CREATE TABLE IF NOT EXISTS tdPOSCloseResults (CloseID integer NOT NULL, PaymentConditionID integer NOT NULL, CurrUnit varchar(10),
+  AmountPOS numeric(19,4) NOT NULL DEFAULT 0, AmountCounted numeric(19,4) NOT NULL DEFAULT 0, AmountRemoved numeric(19,4) NOT NULL DEFAULT 0);
+-- Issue 26's closings 26f of till 9460 (payment condition Bar 26f): the day before 500 counted,
+-- 300 removed; the day 450 in the till, 440 counted, 100 removed, with 50 paid in and 20 paid out
+-- (and 7 paid in after the closing).
+INSERT INTO tdPaymentConditions (ConditionID, ConditionDesc) VALUES (26600001, 'Bar 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdPOSClose (CloseID, PointOfSaleID, CloseDate, EmployeeID, CloseNumber) VALUES (26600001, 9460, '2037-06-01 18:00', 9770, 1),
+  (26600002, 9460, '2037-06-02 18:00', 9770, 2) ON CONFLICT DO NOTHING;
+INSERT INTO tdPOSCloseResults (CloseID, PaymentConditionID, CurrUnit, AmountPOS, AmountCounted, AmountRemoved)
+  SELECT * FROM (VALUES (26600001, 26600001, 'EUR', 500, 500, 300), (26600002, 26600001, 'EUR', 450, 440, 100)) v
+  WHERE NOT EXISTS (SELECT 1 FROM tdPOSCloseResults WHERE CloseID=26600001);
+INSERT INTO tdPOSPayingInOut (PayingInOutID, PointOfSaleID, CreationDate, IsPayingOut, Amount, CurrUnit) VALUES
+  (26600001, 9460, '2037-06-02 10:00', 0, 50, 'EUR'), (26600002, 9460, '2037-06-02 11:00', -1, 20, 'EUR'),
+  (26600003, 9460, '2037-06-03 10:00', 0, 7, 'EUR') ON CONFLICT DO NOTHING;
 INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
   ('POSClose', 'dorrador.BusinessTasks.Sales.POS', 'ClosePOSReport', 'dorrador.BusinessTasks.Sales.POS.ClosePOSReport'),
   ('POSMovements', 'dorrador.BusinessTasks.Sales.POS', 'MovementsReport', 'dorrador.BusinessTasks.Sales.POS.MovementsReport'),
@@ -5600,6 +5664,15 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('Workplace_Permissions', 'MainTree', 2, 26, 4, 'dorrador.FrontendApp.Print', 'dorrador.FrontendApp.Print.MenuTree'),
   ('TimerService', 'Timer', 1, 26, 4, 'dorrador.BusinessTasks.Reporting.WebPortal', 'dorrador.BusinessTasks.Reporting.WebPortal.TimerFillCountryCode')
   ON CONFLICT DO NOTHING;
+-- 139's web-portal text groups (the text ratings' group filter) and what its log filters
+-- (ToolFunctions) read: the visitor log, marketing keys, report regions and browser types.
+CREATE TABLE IF NOT EXISTS tdWPTextGroups (GroupName varchar(100) PRIMARY KEY, GroupTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdWPLog (LogID integer PRIMARY KEY, AddressID integer, FirstHit timestamp, RemoteIP varchar(50), UserAgent varchar(500),
+  BrowserType integer, CountryCode varchar(10), MarketingKey integer, RepeatVisitor smallint NOT NULL DEFAULT 0, Referer varchar(500),
+  RefererShort varchar(255));
+CREATE TABLE IF NOT EXISTS tdMarketingKeys (MarketingKeyID integer PRIMARY KEY, MarketingKeyTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdWPReportRegions (RegionName varchar(100) PRIMARY KEY, CountryCodes varchar(500));
+CREATE TABLE IF NOT EXISTS tdWPLogStatBrowserTypes (BrowserTypeID integer PRIMARY KEY, UserAgentString varchar(500), UserAgentNotString varchar(500));
 INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, ReportName, ShowInMenu) VALUES (2600101, 'Auftragsliste 26', 210, 297, 'OrderList26', -1)
   ON CONFLICT DO NOTHING;
 INSERT INTO tdSmartReportAppCalls (ReportID, EntityName, ShowInContextMenu) SELECT 2600101, 'SalesOrders', -1
