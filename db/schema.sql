@@ -5673,6 +5673,29 @@ CREATE TABLE IF NOT EXISTS tdWPLog (LogID integer PRIMARY KEY, AddressID integer
 CREATE TABLE IF NOT EXISTS tdMarketingKeys (MarketingKeyID integer PRIMARY KEY, MarketingKeyTree varchar(255));
 CREATE TABLE IF NOT EXISTS tdWPReportRegions (RegionName varchar(100) PRIMARY KEY, CountryCodes varchar(500));
 CREATE TABLE IF NOT EXISTS tdWPLogStatBrowserTypes (BrowserTypeID integer PRIMARY KEY, UserAgentString varchar(500), UserAgentNotString varchar(500));
+-- Issue 26's orders 26f of March 2037: web-shop order (type 7) WS-26f1 from a shopping cart (2 P-26f1
+-- and 1 P-26f2), WS-26f2 without a cart (1 P-26f1), and order AU-26f3 from a cart; WS-26f1's P-26f2
+-- redeemed coupon number GS-26f1 of coupon 26600001.
+INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange) VALUES (7, 'Webshop-Bestellung', 'WS', 'SalesOrder')
+  ON CONFLICT (OrderType) DO NOTHING;
+INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, CustomerNumber, Matchcode, OrderDate, BookingDate, OrderSumGross, TaxSum,
+  CurrUnit, DivisionNr) VALUES (26600001, 'WS-26f1', 7, 9470, 'K-26f', 'Kunde 26f', '2037-03-05', '2037-03-05', 119, 19, 'EUR', 1),
+  (26600002, 'WS-26f2', 7, 9470, 'K-26f', 'Kunde 26f', '2037-03-06', '2037-03-06', 59.5, 9.5, 'EUR', 1),
+  (26600003, 'AU-26f3', 2, 9470, 'K-26f', 'Kunde 26f', '2037-03-06', '2037-03-06', 23.8, 3.8, 'EUR', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, ProductID, ProductNumber, Name1, Quantity, Unit, BaseUnit,
+  InternalTurnover, InternalRevenue, CouponNumberID) VALUES
+  (26600001, 26600001, 1, '1', 26600001, 'P-26f1', 'Gehäuse 26f', 2, 'Stk', 'Stk', 80, 30, 0),
+  (26600002, 26600001, 2, '2', 26600002, 'P-26f2', 'Schraube 26f', 1, 'Stk', 'Stk', 20, 5, 26600001),
+  (26600003, 26600002, 1, '1', 26600001, 'P-26f1', 'Gehäuse 26f', 1, 'Stk', 'Stk', 50, 10, 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPShoppingCarts (ShoppingCartID, OrderID) VALUES (26600001, 26600001), (26600003, 26600003) ON CONFLICT DO NOTHING;
+INSERT INTO tdCoupons (CouponID, CouponDesc) VALUES (26600001, 'Gutschein 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdCouponNumbers (NumberID, CouponID, CouponNumber, AddressID, CouponUsed) VALUES (26600001, 26600001, 'GS-26f1', 9470, -1),
+  (26600002, 26600001, 'GS-26f2', 9470, 0) ON CONFLICT DO NOTHING;
+-- Ratings 26f of March 2037: P-26f1 rated 4 and 2, P-26f2 rated 5 (and P-26f2 rated 1 in April).
+INSERT INTO tdRatings (RatingID, EntityID, RecordID, AddressID, Rating, MemoText, RatingDate) VALUES
+  (26600001, 2000, 26600001, 9470, 4, 'gut 26f', '2037-03-05'), (26600002, 2000, 26600001, 9470, 2, 'mäßig 26f', '2037-03-06'),
+  (26600003, 2000, 26600002, 9470, 5, 'sehr gut 26f', '2037-03-07'), (26600004, 2000, 26600002, 9470, 1, 'schlecht 26f', '2037-04-01')
+  ON CONFLICT DO NOTHING;
 INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, ReportName, ShowInMenu) VALUES (2600101, 'Auftragsliste 26', 210, 297, 'OrderList26', -1)
   ON CONFLICT DO NOTHING;
 INSERT INTO tdSmartReportAppCalls (ReportID, EntityName, ShowInContextMenu) SELECT 2600101, 'SalesOrders', -1
