@@ -4523,7 +4523,9 @@ INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID,
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdBlanketOrders (BlanketOrderID integer PRIMARY KEY, CustomerID integer NOT NULL DEFAULT 0,
   SalesOrderID integer NOT NULL DEFAULT 0, BlanketOrderNumber varchar(50), BlanketOrderDesc varchar(255), CreationDate timestamp,
-  CreationUser varchar(50), OrderDateFrom timestamp, OrderDateTo timestamp);
+  CreationUser varchar(50), OrderDateFrom timestamp, OrderDateTo timestamp, BlanketOrderGroup varchar(100));
+-- The groups of blanket orders (a tree, as the open blanket orders' group filter reads it).
+CREATE TABLE IF NOT EXISTS tdBlanketOrderGroups (BlanketOrderGroupName varchar(100) PRIMARY KEY, BlanketOrderGroupTree varchar(255));
 CREATE TABLE IF NOT EXISTS tdBlanketOrderProducts (BlanketOrderProductID integer PRIMARY KEY, BlanketOrderID integer NOT NULL DEFAULT 0,
   ProductID integer NOT NULL DEFAULT 0, InitialSalesOrderPosID integer NOT NULL DEFAULT 0, UseNewPrice smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdBlanketOrderProductPos (ProductPosID integer PRIMARY KEY, BlanketOrderProductID integer NOT NULL DEFAULT 0,
@@ -4549,6 +4551,27 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
   ('SalesBlanketOrder', 'dorrador.BusinessTasks.Sales.BlanketOrders', 'RptBlanketOrder', 'dorrador.BusinessTasks.Sales.BlanketOrders.RptBlanketOrder'),
   ('SalesOpenBlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders', 'RptOpenBlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders.RptOpenBlanketOrders')
   ON CONFLICT DO NOTHING;
+-- Issue 26's blanket orders 26f of customer 9470 (group Rahmen 26f): RA-26f1 over 10 P-26f1 (200) with
+-- call-off 1 (4, ordered by AU-26f12) and call-off 2 (6, open); RA-26f2 over 5 P-26f2, all called
+-- off and delivered.
+INSERT INTO tdBlanketOrderGroups VALUES ('Rahmen 26f', '26f;') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, OrderDate, BookingDate, DivisionNr) VALUES
+  (26600011, 'RA-26f1', 5, 9470, '2037-04-01', '2037-04-01', 1), (26600012, 'AU-26f12', 2, 9470, '2037-04-15', '2037-04-15', 1),
+  (26600013, 'RA-26f2', 5, 9470, '2037-04-01', '2037-04-01', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosIndex, ProductID, ProductNumber, Quantity, BaseQuantity, InternalTurnover, DeliveryDate) VALUES
+  (26600011, 26600011, 1, 26600001, 'P-26f1', 10, 10, 200, NULL), (26600012, 26600012, 1, 26600001, 'P-26f1', 4, 4, 80, '2037-05-02'),
+  (26600013, 26600013, 1, 26600002, 'P-26f2', 5, 5, 50, NULL) ON CONFLICT DO NOTHING;
+INSERT INTO tdBlanketOrders (BlanketOrderID, CustomerID, SalesOrderID, BlanketOrderNumber, OrderDateFrom, OrderDateTo, BlanketOrderGroup) VALUES
+  (26600001, 9470, 26600011, 'RA-26f1', '2037-04-01', '2037-12-31', 'Rahmen 26f'),
+  (26600002, 9470, 26600013, 'RA-26f2', '2037-04-01', '2037-12-31', 'Rahmen 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdBlanketOrderProducts (BlanketOrderProductID, BlanketOrderID, ProductID, InitialSalesOrderPosID) VALUES
+  (26600001, 26600001, 26600001, 26600011), (26600002, 26600002, 26600002, 26600013) ON CONFLICT DO NOTHING;
+INSERT INTO tdBlanketOrderProductPos (ProductPosID, BlanketOrderProductID, BlanketOrderID, Quantity, DeliveryDate, MainPosID, SalesOrderPosIDOrder,
+  TextDesc) VALUES (26600001, 26600001, 26600001, 4, '2037-05-01', 26600001, 26600012, 'Abruf 1'),
+  (26600002, 26600001, 26600001, 6, '2037-06-01', 26600001, NULL, 'Abruf 2'),
+  (26600003, 26600002, 26600002, 5, '2037-05-01', 26600002, NULL, 'Abruf RA-26f2') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderMainPos (MainPositionID, InitialOrderID, ProductID, State1, State2, State3) VALUES
+  (26600001, 26600011, 26600001, 4, 0, 0), (26600002, 26600013, 26600002, 5, 5, 5) ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 047 FrontendApp.ShopConnectorMagento.V2_3 (and the shop-connector framework it calls): the
