@@ -5043,6 +5043,11 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
 CREATE TABLE IF NOT EXISTS tdOrderMailingLog (BatchID integer PRIMARY KEY, CreationUser varchar(50), CreationDate timestamp, EntityID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdOrderMailingLogPos (PosID integer PRIMARY KEY, BatchID integer, OrderID integer, MailID integer NOT NULL DEFAULT 0,
   EMail varchar(80), ErrorText text);
+-- Issue 26's mailing batch 26f of February 2037 (user ADM, sales orders): WS-26f1 mailed, AU-26f3
+-- refused for want of an address.
+INSERT INTO tdOrderMailingLog (BatchID, CreationUser, CreationDate, EntityID) VALUES (26600001, 'ADM', '2037-02-01 09:00', 3000) ON CONFLICT DO NOTHING;
+INSERT INTO tdOrderMailingLogPos (PosID, BatchID, OrderID, EMail, ErrorText) VALUES (26600001, 26600001, 26600001, 'kunde26f@example.org', NULL),
+  (26600002, 26600001, 26600003, NULL, 'Keine E-Mail-Adresse 26f') ON CONFLICT DO NOTHING;
 ALTER TABLE tdMailTemplates ADD COLUMN IF NOT EXISTS MailTemplateFromAlias varchar(255);
 INSERT INTO tdMailTemplates (MailTemplateID, MailTemplateFrom) VALUES (11401, 'ordermail114@example.org') ON CONFLICT DO NOTHING;
 INSERT INTO tdMailTemplateTexts (MailTemplateID, TemplateLanguage, MailTemplateSubject, TemplateText)
