@@ -5248,6 +5248,19 @@ CREATE TABLE IF NOT EXISTS tdProductionOrderPositionTimes (OrderPosTimeID intege
   TimeTypeID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionCosts (OrderPosCostID integer PRIMARY KEY, ProductionOrderPosID integer NOT NULL DEFAULT 0,
   CostTypeID integer NOT NULL DEFAULT 0, CostValue numeric(19,4) NOT NULL DEFAULT 0);
+-- Issue 26's production order PA-26f1 (042's reports) of bill S-26f1 for 2 pieces: 8 P-26f2 and work
+-- process AG-26f1 with 120 s setup and 20 s piece time in all, and 25.00 wages.
+INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (26600001, 'PA-26f1', 26600001, 'Stk', 'Stk')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,
+  ComponentPosUnit, ComponentBaseQuantity) VALUES (26600001, 26600001, 1, 26600001, 2, 26600002, 8, 'Stk', 4),
+  (26600002, 26600001, 2, 26600002, 3, 26600001, 2, 'Stk', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, IsPosState, IsStart) VALUES (26600001, 'Arbeitsgang angelegt 26f', 1, 3, -1, -1)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositionStates (ProductionOrderPositionStateID, ProductionOrderPosID, ProductionOrderID, StateID, Quantity) VALUES
+  (26600001, 26600002, 26600001, 26600001, 2) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositionTimes (OrderPosTimeID, ProductionOrderPosID, BaseTimeValue, TimeValue, TimeTypeID) VALUES
+  (26600001, 26600002, 60, 120, 26600001), (26600002, 26600002, 5, 20, 26600003) ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateTimes (POPosStateTimeID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
   PosTimeID integer NOT NULL DEFAULT 0, TimeValue numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateCosts (POPosStateCostID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
@@ -5278,6 +5291,10 @@ CREATE TABLE IF NOT EXISTS tdProductionOrderCosts (ProductionCostID integer PRIM
   ProductionOrderPosID integer NOT NULL DEFAULT 0, ProductionOrderPosStateID integer NOT NULL DEFAULT 0, CostTypeID integer NOT NULL DEFAULT 0,
   CostValue numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0);
 INSERT INTO tdCostTypes (CostTypeID, CostTypeDesc, IsCostPerUnit) VALUES (9381, 'Material', -1) ON CONFLICT DO NOTHING;
+-- The wages of issue 26's production order PA-26f1 (042).
+INSERT INTO tdCostTypes (CostTypeID, CostTypeDesc, CostDesc) VALUES (26600001, 'Lohn 26f', 'Lohn 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositionCosts (OrderPosCostID, ProductionOrderPosID, CostTypeID, CostValue) VALUES (26600001, 26600002, 26600001, 25)
+  ON CONFLICT DO NOTHING;
 INSERT INTO tdProductCostTypes (ProductID, CostTypeID, CostValue) VALUES (9382, 9381, 2.5) ON CONFLICT DO NOTHING;
 
 -- 071 jobs (printing): the PDF of a report reads its background/append documents (066); an image
