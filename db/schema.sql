@@ -5259,6 +5259,16 @@ INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, IsPos
   ON CONFLICT DO NOTHING;
 INSERT INTO tdProductionOrderPositionStates (ProductionOrderPositionStateID, ProductionOrderPosID, ProductionOrderID, StateID, Quantity) VALUES
   (26600001, 26600002, 26600001, 26600001, 2) ON CONFLICT DO NOTHING;
+-- PA-26f1 started and released for 2 pieces (head states Angelegt and Freigegeben 26f) from 10 May 2037
+-- to its end on 20 May; PA-26f2 of the same bill likewise, but finalized.
+INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, IsOrderState, IsRelease) VALUES (26600002, 'Freigegeben 26f', 2, -1, -1)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit, EndDate, IsFinalized) VALUES
+  (26600002, 'PA-26f2', 26600001, 'Stk', 'Stk', '2037-05-20', -1) ON CONFLICT DO NOTHING;
+UPDATE tdProductionOrders SET EndDate = '2037-05-20' WHERE ProductionOrderID = 26600001;
+INSERT INTO tdProductionOrderStates (ProductionOrderStateID, ProductionOrderID, StateID, Quantity, StartDate, EndDate) VALUES
+  (26600001, 26600001, 9381, 2, '2037-05-10', '2037-05-20'), (26600002, 26600001, 26600002, 2, '2037-05-10', '2037-05-20'),
+  (26600003, 26600002, 9381, 2, '2037-05-10', '2037-05-20'), (26600004, 26600002, 26600002, 2, '2037-05-10', '2037-05-20') ON CONFLICT DO NOTHING;
 INSERT INTO tdProductionOrderPositionTimes (OrderPosTimeID, ProductionOrderPosID, BaseTimeValue, TimeValue, TimeTypeID) VALUES
   (26600001, 26600002, 60, 120, 26600001), (26600002, 26600002, 5, 20, 26600003) ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateTimes (POPosStateTimeID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
