@@ -4899,6 +4899,16 @@ INSERT INTO tdPOSCloseResults (CloseID, PaymentConditionID, CurrUnit, AmountPOS,
 INSERT INTO tdPOSPayingInOut (PayingInOutID, PointOfSaleID, CreationDate, IsPayingOut, Amount, CurrUnit) VALUES
   (26600001, 9460, '2037-06-02 10:00', 0, 50, 'EUR'), (26600002, 9460, '2037-06-02 11:00', -1, 20, 'EUR'),
   (26600003, 9460, '2037-06-03 10:00', 0, 7, 'EUR') ON CONFLICT DO NOTHING;
+-- The closing's receipts KB-26f1 (119 at 19 %, 10.70 at 7 %) and KB-26f2 (59.50 at 19 %), gross prices,
+-- and order AU-26f3 (no financial document) in it.
+INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, OrderDate, BookingDate, CurrUnit, PriceType, DivisionNr) VALUES
+  (26600021, 'KB-26f1', 20, 9470, '2037-06-02', '2037-06-02', 'EUR', -1, 1), (26600022, 'KB-26f2', 20, 9470, '2037-06-02', '2037-06-02', 'EUR', -1, 1)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderTaxes (OrderID, TaxKey, TaxRate, TaxBase, TaxValue) SELECT * FROM (VALUES (26600021, 1, 19, 119, 19),
+  (26600021, 2, 7, 10.70, 0.70), (26600022, 1, 19, 59.50, 9.50), (26600003, 1, 19, 23.80, 3.80)) v
+  WHERE NOT EXISTS (SELECT 1 FROM tdSalesOrderTaxes WHERE OrderID=26600021);
+INSERT INTO tdPOSCloseSalesOrders (CloseID, OrderID) SELECT * FROM (VALUES (26600002, 26600021), (26600002, 26600022), (26600002, 26600003)) v
+  WHERE NOT EXISTS (SELECT 1 FROM tdPOSCloseSalesOrders WHERE CloseID=26600002);
 INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
   ('POSClose', 'dorrador.BusinessTasks.Sales.POS', 'ClosePOSReport', 'dorrador.BusinessTasks.Sales.POS.ClosePOSReport'),
   ('POSMovements', 'dorrador.BusinessTasks.Sales.POS', 'MovementsReport', 'dorrador.BusinessTasks.Sales.POS.MovementsReport'),

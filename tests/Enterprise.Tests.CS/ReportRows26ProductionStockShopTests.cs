@@ -1,0 +1,157 @@
+using static TestSession;
+using dorrador.BusinessTasks.Reporting.wfIRptInterface;
+using dorrador.Sys.Data;
+using System.Linq;
+using Xunit;
+
+// Issue 26 (continued): the report rows of 042, 114, 138, 139, 140, 144 and 146 run as the report
+// viewer runs them (ReportRows26Tests.mrsRun) on the "26f" data of db/schema.sql (2037).
+public class ReportRows26ProductionStockShopTests
+{
+    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRows26Tests.mrsRun(oClientInfo, sReport, sDialog);
+
+    static string[] masColumn(Recordset rs, int lField)
+    {
+        var a = new System.Collections.Generic.List<string>();
+        for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) a.Add(rs[lField].sValue);
+        return a.ToArray();
+    }
+
+    // The sums of a group footer, as its cells read (after the first lSkip cells).
+    static string[] masGroupFooter(ClientInfo oClientInfo, string sReport, string sDialog, object vntGroupValue, int lSkip)
+    {
+        IRptInterface oRpt = goReport(oClientInfo, sReport);
+        string sParams = "<DlgParams><REPORT>" + sReport + "</REPORT>" + sDialog + "</DlgParams>", sInfo = "";
+        oRpt.glGetRptPageCount(oClientInfo, sParams, ref sInfo);
+        oRpt.grsGetRptBody(oClientInfo, sParams, 1);
+        return oRpt.goGetRptGroupFooter(oClientInfo, sParams, vntGroupValue).gcolGetItems().Cast<clsRptFooterItem>().Skip(lSkip).Select(o => o.sDesc).ToArray();
+    }
+
+    // 042: the work-process bill sums the process's and its resource's times (fixed once, per
+    // process by the proof quantity, per piece by the quantity); the order's times and wages are
+    // scaled from its 2 pieces to the printed 4; the back-order and release lists show the open
+    // order (not the finalized one, and not before its end).
+    [Fact]
+    public void ProductionReportsSumTheTimesAndListTheOpenOrders()
+    {
+        var oClientInfo = goSession();
+        const string sBill = "<txtComponentNumberFrom>S-26f1</txtComponentNumberFrom><txtComponentNumberTo>S-26f2</txtComponentNumberTo>" +
+            "<chkShowTimes>-1</chkShowTimes><chkShowResources>-1</chkShowResources><txtStockProofQuantity>2</txtStockProofQuantity><cboTimeformat>1</cboTimeformat>";
+        var rs = mrsRun(oClientInfo, "ManufacturingComponents", sBill);
+        Assert.Equal(new[] { "26600001", "26600001", "26600002" }, gasColumn(rs, "RptGroupComponentID"));
+        Assert.Equal(new[] { "8", "2", "2" }, gasColumn(rs, "CalcQuantity"));
+        Assert.Equal(new[] { "", "Fräse 26f", "" }, gasColumn(rs, "Name2"));
+        Assert.Equal(new[] { "", "94", "" }, gasColumn(rs, "TotalTime"));
+        Assert.Equal(new[] { "", "14", "" }, gasColumn(rs, "TimePerUnit"));
+        Assert.Equal(new[] { "94", "60", "20", "14" }, masGroupFooter(oClientInfo, "ManufacturingComponents", sBill, 26600001, 9));
+
+        const string sOrder = "<txtOrderNumber>26600001</txtOrderNumber><txtOrderPrintQuantity>4</txtOrderPrintQuantity>";
+        Assert.Equal(new[] { "240", "40" }, gasColumn(mrsRun(oClientInfo, "ProductionOrderPosWorkprocessTimes", sOrder), "TimeValue"));
+        Assert.Equal(new[] { "50" }, gasColumn(mrsRun(oClientInfo, "ProductionOrderPosWorkprocessCosts", sOrder), "CostValue"));
+
+        const string sLists = "<cboOrder>min(po.OrderNumber)</cboOrder><txtComponentNumberFromExt>S-26f1</txtComponentNumberFromExt><txtComponentNumberToExt>S-26f1</txtComponentNumberToExt>";
+        rs = mrsRun(oClientInfo, "ProductionOrderBackOrderList", sLists + "<txtCheckDate>31.05.2037</txtCheckDate>");
+        Assert.Equal(new[] { "26600001" }, gasColumn(rs, "EntityProductionOrders"));
+        Assert.Equal(new[] { "2" }, gasColumn(rs, "StartQuantity"));
+        Assert.Equal(new[] { "26600001" }, gasColumn(mrsRun(oClientInfo, "ProductionOrderReleaseList", sLists), "EntityProductionOrders"));
+        var oList = goReport(oClientInfo, "ProductionOrderBackOrderList");
+        string sInfo = "";
+        Assert.Equal(0, oList.glGetRptPageCount(oClientInfo, "<DlgParams>" + sLists + "<txtCheckDate>15.05.2037</txtCheckDate></DlgParams>", ref sInfo));
+    }
+
+    // 138: the counting list of all variants lists a variant never counted with a book stock of
+    // 0, each with its own supplier order number or else the product's; the import log lists the
+    // lines the inventory import left in the client value.
+    [Fact]
+    public void CountingListOfAllVariantsShowsTheirSupplierNumbers()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "CountingList", "<txtInventory>26600001</txtInventory><cboOrder>tdProducts.ProductNumber</cboOrder>" +
+            "<chkShowAllVariants>-1</chkShowAllVariants><chkShowSupplierPurchaseNumber>-1</chkShowSupplierPurchaseNumber><chkShowBalanceSystem>-1</chkShowBalanceSystem>");
+        Assert.Equal(new[] { "Kappe 26f - Variante: rot 26f", "Variante: blau 26f" }, gasColumn(rs, "Matchcode"));
+        Assert.Equal(new[] { "LN-26f3-rot", "LN-26f3" }, gasColumn(rs, "ProductPurchaseNumber"));
+        Assert.Equal(new[] { "3", "0" }, gasColumn(rs, "BalanceSystem"));
+
+        Assert.True(ClientValues.gbSetClientValue(oClientInfo, "StockInventoryImportLog", "Unbekannter Artikel;Lager 26f;P-26fx;2\r\nMenge fehlt;Lager 26f;P-26f3;"));
+        rs = mrsRun(oClientInfo, "StockInventoryImportLog", "");
+        Assert.Equal(new[] { "P-26fx", "P-26f3" }, gasColumn(rs, "Field2"));
+        Assert.Equal(new[] { "Unbekannter Artikel", "Menge fehlt" }, gasColumn(rs, "Field4"));
+        ClientValues.gbClearClientValue(oClientInfo, "StockInventoryImportLog");
+    }
+
+    // 139 and 144: the shop orders (from a shopping cart, of any type), the web-shop orders
+    // (type 7, cart or not) and their products summed, the product ratings of a period and their
+    // averages; the orders that redeemed a coupon's numbers (an unused number without one).
+    [Fact]
+    public void WebShopReportsListTheShopOrdersRatingsAndCouponOrders()
+    {
+        var oClientInfo = goSession();
+        const string sMarch = "<chkAllDivisions>-1</chkAllDivisions><txtFromDate>01.03.2037</txtFromDate><txtToDate>31.03.2037</txtToDate>";
+        var rs = mrsRun(oClientInfo, "WPOnlineShopOrders", sMarch + "<cboOrder>tdSalesOrders.OrderNumber</cboOrder>");
+        Assert.Equal(new[] { "AU-26f3", "WS-26f1" }, gasColumn(rs, "OrderNumber"));
+        Assert.Equal(new[] { "20", "100" }, gasColumn(rs, "Netto"));
+        rs = mrsRun(oClientInfo, "WPWebShopOrders", sMarch + "<cboOrder>tdSalesOrders.OrderNumber</cboOrder>");
+        Assert.Equal(new[] { "WS-26f1", "WS-26f2" }, gasColumn(rs, "OrderNumber"));
+        rs = mrsRun(oClientInfo, "WPOrderedProducts", "<chkAllDivisions>-1</chkAllDivisions><txtDateFrom>01.03.2037</txtDateFrom><txtDateTo>31.03.2037</txtDateTo>" +
+            "<cboOrder>tdSalesOrderPos.ProductNumber</cboOrder>");
+        Assert.Equal(new[] { "P-26f1", "P-26f2" }, gasColumn(rs, "ProductNumber"));
+        Assert.Equal(new[] { "3", "1" }, masColumn(rs, 3));
+        Assert.Equal(new[] { "130", "20" }, masColumn(rs, 5));
+
+        const string sRatings = "<txtDateFrom>01.03.2037</txtDateFrom><txtDateTo>31.03.2037</txtDateTo>";
+        rs = mrsRun(oClientInfo, "WPRatings", sRatings + "<txtEntityID>2000</txtEntityID><cboOrder>RatingDate</cboOrder>" +
+            "<txtProductNumberFromExt>P-26f1</txtProductNumberFromExt><txtProductNumberToExt>P-26f2</txtProductNumberToExt>");
+        Assert.Equal(new[] { "4", "2", "5" }, gasColumn(rs, "Rating"));
+        rs = mrsRun(oClientInfo, "RatingsAverage", sRatings + "<cboEntityID>2000</cboEntityID><cboOrder>RecordID</cboOrder>");
+        Assert.Equal(new[] { "26600001", "26600002" }, gasColumn(rs, "EntityProducts"));
+        Assert.Equal(new[] { "3", "5" }, gasColumn(rs, "Rate"));
+
+        rs = mrsRun(oClientInfo, "CouponSalesOrderList", "<txtCouponID>26600001</txtCouponID>");
+        Assert.Equal(new[] { "GS-26f1", "GS-26f2" }, gasColumn(rs, "CouponNumber"));
+        Assert.Equal(new[] { "WS-26f1", "" }, gasColumn(rs, "OrderNumber"));
+    }
+
+    // 146: the closing lists the last balance, the till's, counted and removed amounts, the cash
+    // paid in and out since the last closing (not after it) and the new balance; its receipts'
+    // turnover per tax rate leaves the order that is no financial document out.
+    [Fact]
+    public void TillClosingReportsListTheAmountsAndTaxesOfAClosing()
+    {
+        var oClientInfo = goSession();
+        const string sClose = "<txtCloseID>26600002</txtCloseID>";
+        var rs = mrsRun(oClientInfo, "POSClose", sClose);
+        Assert.Equal(new[] { "10", "20", "30", "40", "50", "53", "56", "60" }, gasColumn(rs, "HiddenRowOrder"));
+        Assert.Equal(new[] { "200", "450", "440", "-10", "100", "50", "20", "340" }, gasColumn(rs, "AmountEUR"));
+        Assert.Equal(new[] { "50,00" }, masGroupFooter(oClientInfo, "POSClose", sClose, "AmountPayingIn;Einzahlungen;53", 1));
+
+        rs = mrsRun(oClientInfo, "POSSalesTurnoverByTaxRates", sClose);
+        Assert.Equal(new[] { "150", "10" }, gasColumn(rs, "TaxBaseOrder"));
+        Assert.Equal(new[] { "178,5", "10,7" }, gasColumn(rs, "SumGrossOrder"));
+        Assert.Equal(new[] { "160,00", "29,20", "189,20" }, masGroupFooter(oClientInfo, "POSSalesTurnoverByTaxRates", sClose, "EUR", 1));
+
+        rs = mrsRun(oClientInfo, "POSPayingInOut", "<txtDateFrom>01.06.2037</txtDateFrom><txtDateTo>02.06.2037</txtDateTo><txtPointOfSaleID>9460</txtPointOfSaleID>");
+        Assert.Equal(new[] { "50", "-20" }, gasColumn(rs, "Amount"));
+    }
+
+    // 140 and 114: a blanket order's call-offs (by the date of the order that called off) and the
+    // open blanket orders of a group with their open quantity and value (one fully delivered is
+    // left out); the mailing log's refused mails of a period.
+    [Fact]
+    public void BlanketOrderAndMailingReportsListCallOffsOpenOrdersAndRefusedMails()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "SalesBlanketOrder", "<txtBlanketOrderID>26600001</txtBlanketOrderID>");
+        Assert.Equal(new[] { "02.05.2037", "01.06.2037" }, masColumn(rs, 1));
+        Assert.Equal(new[] { "4", "6" }, masColumn(rs, 2));
+        Assert.Equal(new[] { "AU-26f12", "" }, masColumn(rs, 4));
+        rs = mrsRun(oClientInfo, "SalesOpenBlanketOrders", "<cboBlanketOrderGroup>Rahmen 26f</cboBlanketOrderGroup><chkOrderSubGroups>-1</chkOrderSubGroups>" +
+            "<txtDateFrom>01.05.2037</txtDateFrom><txtDateTo>31.05.2037</txtDateTo>");
+        Assert.Equal(new[] { "26600001" }, gasColumn(rs, "rptGroupValue"));
+        Assert.Equal(new[] { "6" }, gasColumn(rs, "OpenState1"));
+        Assert.Equal(new[] { "120" }, gasColumn(rs, "Price"));
+
+        rs = mrsRun(oClientInfo, "OrderMailingLog", "<txtDateFrom>01.02.2037</txtDateFrom><txtDateTo>28.02.2037</txtDateTo><cboOrder>2</cboOrder><cboState>2</cboState>");
+        Assert.Equal(new[] { "AU-26f3" }, gasColumn(rs, "OrderNumber"));
+        Assert.Equal(new[] { "Keine E-Mail-Adresse 26f" }, gasColumn(rs, "ErrorText"));
+    }
+}
