@@ -2916,7 +2916,17 @@ ALTER TABLE tdSmartReportFields ADD COLUMN IF NOT EXISTS ReportID integer;
 ALTER TABLE tdSmartReportFormats ADD COLUMN IF NOT EXISTS FormatDesc varchar(255);
 CREATE TABLE IF NOT EXISTS tdSmartReportFieldTexts (FieldID integer, TextName varchar(100), LanguageID varchar(10), TextContent text);
 CREATE TABLE IF NOT EXISTS tdSmartReportFormatStyles (FormatID integer, StyleTag varchar(100), StyleContent text);
-CREATE TABLE IF NOT EXISTS tdStandardSmartReports (ReportID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdStandardSmartReports (ReportID integer PRIMARY KEY, ReportName varchar(100), VersionNumber integer NOT NULL DEFAULT 0);
+-- A show condition of a report combining others (each possibly inverted), exported and imported with it.
+CREATE TABLE IF NOT EXISTS tdSmartReportShowConditionCombinations (ConditionID integer NOT NULL, CombinationConditionID integer NOT NULL,
+  Invert smallint NOT NULL DEFAULT 0);
+-- 071's standard report templates (a file under the application path each, with the menus of an
+-- entity that offer it), imported when a workplace starts unless the current version is there.
+CREATE TABLE IF NOT EXISTS tsStandardSmartReports (ReportName varchar(100) PRIMARY KEY, VersionNumber integer NOT NULL DEFAULT 0,
+  TemplatePath varchar(255), AppCallEntityName varchar(50), AppCallContextMenu smallint NOT NULL DEFAULT 0,
+  AppCallDataMenu smallint NOT NULL DEFAULT 0, AppCallInfoMenu smallint NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
+VALUES ('Workplace', 'WorkplaceStart', 1, 71, 3, 'dorrador.FrontendSystem.AspReports', 'dorrador.FrontendSystem.AspReports.StandardReportImportEvent');
 INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DBOwnerField)
   VALUES ('SmartReports', 6250, 'tdSmartReports', 'ReportID', 1, 'Owner') ON CONFLICT DO NOTHING;
 INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('SmartReports', 'Berichte', 'SmartReports', -1);

@@ -154,4 +154,44 @@ public class ReportRows26ProductionStockShopTests
         Assert.Equal(new[] { "AU-26f3" }, gasColumn(rs, "OrderNumber"));
         Assert.Equal(new[] { "Keine E-Mail-Adresse 26f" }, gasColumn(rs, "ErrorText"));
     }
+
+    // 071: at a workplace's start (its tsSysEvents row on Workplace/WorkplaceStart) the standard
+    // report template under the application path is imported once with its menu entry; a newer
+    // version replaces the imported report.
+    [Fact]
+    public void WorkplaceStartImportsTheStandardReportTemplateOnce()
+    {
+        var oClientInfo = goSession();
+        string sDir = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "std26f");
+        System.IO.Directory.CreateDirectory(sDir);
+        System.IO.File.WriteAllText(System.IO.Path.Combine(sDir, "Auftragsliste26f.xml"), dorrador.FrontendSystem.AspReports.Export.gsGetSmartReportExport(oClientInfo, 2600101));
+        oClientInfo.sAppPath = sDir;
+        DataMethods2.glDBDelete(oClientInfo, "tsStandardSmartReports", "ReportName='Auftragsliste 26f'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsStandardSmartReports (ReportName, VersionNumber, TemplatePath, AppCallEntityName, AppCallDataMenu) " +
+            "VALUES ('Auftragsliste 26f', 1, 'Auftragsliste26f.xml', 'SalesOrders', -1)");
+        try
+        {
+            Assert.True(dorrador.Sys.Main.SysEvents.gbRaiseBeforeEvent(oClientInfo, "Workplace", "WorkplaceStart"));
+            int lReportID = DataMethods.glGetDBValue(oClientInfo, "ReportID", "tdStandardSmartReports", "ReportName='Auftragsliste 26f'");
+            Assert.Equal("Auftragsliste 26", DataMethods.gsGetDBValue(oClientInfo, "ReportDesc", "tdSmartReports", "ReportID=" + lReportID));
+            Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "ShowInDataMenu", "tdSmartReportAppCalls", "ReportID=" + lReportID));
+            Assert.True(dorrador.Sys.Main.SysEvents.gbRaiseBeforeEvent(oClientInfo, "Workplace", "WorkplaceStart"));
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdStandardSmartReports", "ReportName='Auftragsliste 26f'"));
+
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tsStandardSmartReports SET VersionNumber=2 WHERE ReportName='Auftragsliste 26f'");
+            Assert.True(dorrador.Sys.Main.SysEvents.gbRaiseBeforeEvent(oClientInfo, "Workplace", "WorkplaceStart"));
+            int lNewID = DataMethods.glGetDBValue(oClientInfo, "ReportID", "tdStandardSmartReports", "ReportName='Auftragsliste 26f' AND VersionNumber=2");
+            Assert.NotEqual(lReportID, lNewID);
+            Assert.False(DataMethods.gbDBExists(oClientInfo, "ReportID", "tdSmartReports", "ReportID=" + lReportID));
+            Assert.True(DataMethods.gbDBExists(oClientInfo, "ReportID", "tdSmartReports", "ReportID=" + lNewID));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tsStandardSmartReports", "ReportName='Auftragsliste 26f'");
+            int lID = DataMethods.glGetDBValue(oClientInfo, "ReportID", "tdStandardSmartReports", "ReportName='Auftragsliste 26f'");
+            string sMsg = "";
+            if (lID > 0) dorrador.Sys.Main.EntitiesT.gbDeleteEntity(oClientInfo, "SmartReports", lID, ref sMsg);
+            DataMethods2.glDBDelete(oClientInfo, "tdStandardSmartReports", "ReportName='Auftragsliste 26f'");
+        }
+    }
 }
