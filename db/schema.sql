@@ -4519,6 +4519,9 @@ INSERT INTO tdWorkProcessTimes (WorkProcessTimeID, WorkProcessID, TimeTypeID, Ba
   (26600002, 26600001, 26600002, 10), (26600003, 26600001, 26600003, 5) ON CONFLICT DO NOTHING;
 INSERT INTO tdWorkProcessResourceTimes (WorkProcessResourceTimeID, WorkProcessID, ResourceID, TimeTypeID, BaseTimeValue) VALUES
   (26600001, 26600001, 26600001, 26600003, 2) ON CONFLICT DO NOTHING;
+-- P-26f1's plannings (137's availability list): 5 needed on 1 May 2037, 3 coming on 2 May, 4 needed in August.
+INSERT INTO tdProductPlanning (PlanningID, ProductID, DeliveryDate, Quantity, DivisionNr) VALUES (26600001, 26600001, '2037-05-01', 5, 1),
+  (26600002, 26600001, '2037-05-02', -3, 1), (26600003, 26600001, '2037-08-01', 4, 1) ON CONFLICT DO NOTHING;
 ALTER TABLE tdComponentPosTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(100);
 INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (9421, 'PA-9421', 9381, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
 INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,

@@ -61,12 +61,19 @@ public class ReportRows26ProductionStockShopTests
 
     // 138: the counting list of all variants lists a variant never counted with a book stock of
     // 0, each with its own supplier order number or else the product's; the import log lists the
-    // lines the inventory import left in the client value.
+    // lines the inventory import left in the client value. 137: the availability list sums a
+    // product's needs and arrivals up to the date asked for.
     [Fact]
-    public void CountingListOfAllVariantsShowsTheirSupplierNumbers()
+    public void StockReportsCountTheVariantsAndSumThePlannings()
     {
         var oClientInfo = goSession();
-        var rs = mrsRun(oClientInfo, "CountingList", "<txtInventory>26600001</txtInventory><cboOrder>tdProducts.ProductNumber</cboOrder>" +
+        var rs = mrsRun(oClientInfo, "ProductAvailList", "<txtProductFromExt>P-26f1</txtProductFromExt><txtProductToExt>P-26f2</txtProductToExt>" +
+            "<txtDateTo>30.06.2037</txtDateTo><chkAllDivisions>-1</chkAllDivisions>");
+        Assert.Equal(new[] { "P-26f1", "P-26f2" }, gasColumn(rs, "ProductNumber"));
+        Assert.Equal(new[] { "5", "0" }, gasColumn(rs, "Disposals"));
+        Assert.Equal(new[] { "3", "0" }, gasColumn(rs, "Additions"));
+
+        rs = mrsRun(oClientInfo, "CountingList", "<txtInventory>26600001</txtInventory><cboOrder>tdProducts.ProductNumber</cboOrder>" +
             "<chkShowAllVariants>-1</chkShowAllVariants><chkShowSupplierPurchaseNumber>-1</chkShowSupplierPurchaseNumber><chkShowBalanceSystem>-1</chkShowBalanceSystem>");
         Assert.Equal(new[] { "Kappe 26f - Variante: rot 26f", "Variante: blau 26f" }, gasColumn(rs, "Matchcode"));
         Assert.Equal(new[] { "LN-26f3-rot", "LN-26f3" }, gasColumn(rs, "ProductPurchaseNumber"));
