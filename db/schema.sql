@@ -5769,11 +5769,6 @@ INSERT INTO tdWPShoppingCarts (ShoppingCartID, OrderID) VALUES (26600001, 266000
 INSERT INTO tdCoupons (CouponID, CouponDesc) VALUES (26600001, 'Gutschein 26f') ON CONFLICT DO NOTHING;
 INSERT INTO tdCouponNumbers (NumberID, CouponID, CouponNumber, AddressID, CouponUsed) VALUES (26600001, 26600001, 'GS-26f1', 9470, -1),
   (26600002, 26600001, 'GS-26f2', 9470, 0) ON CONFLICT DO NOTHING;
--- Ratings 26f of March 2037: P-26f1 rated 4 and 2, P-26f2 rated 5 (and P-26f2 rated 1 in April).
-INSERT INTO tdRatings (RatingID, EntityID, RecordID, AddressID, Rating, MemoText, RatingDate) VALUES
-  (26600001, 2000, 26600001, 9470, 4, 'gut 26f', '2037-03-05'), (26600002, 2000, 26600001, 9470, 2, 'mäßig 26f', '2037-03-06'),
-  (26600003, 2000, 26600002, 9470, 5, 'sehr gut 26f', '2037-03-07'), (26600004, 2000, 26600002, 9470, 1, 'schlecht 26f', '2037-04-01')
-  ON CONFLICT DO NOTHING;
 INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, ReportName, ShowInMenu) VALUES (2600101, 'Auftragsliste 26', 210, 297, 'OrderList26', -1)
   ON CONFLICT DO NOTHING;
 INSERT INTO tdSmartReportAppCalls (ReportID, EntityName, ShowInContextMenu) SELECT 2600101, 'SalesOrders', -1

@@ -88,7 +88,8 @@ public class ReportRows26ProductionStockShopTests
 
     // 139 and 144: the shop orders (from a shopping cart, of any type), the web-shop orders
     // (type 7, cart or not) and their products summed, the product ratings of a period and their
-    // averages; the orders that redeemed a coupon's numbers (an unused number without one).
+    // averages (made here: 084's test clears the product ratings); the orders that redeemed a
+    // coupon's numbers (an unused number without one).
     [Fact]
     public void WebShopReportsListTheShopOrdersRatingsAndCouponOrders()
     {
@@ -105,6 +106,11 @@ public class ReportRows26ProductionStockShopTests
         Assert.Equal(new[] { "3", "1" }, masColumn(rs, 3));
         Assert.Equal(new[] { "130", "20" }, masColumn(rs, 5));
 
+        // Ratings of March 2037: P-26f1 rated 4 and 2, P-26f2 rated 5 (and 1 in April).
+        DataMethods2.glDBDelete(oClientInfo, "tdRatings", "RatingID BETWEEN 26600001 AND 26600004");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdRatings (RatingID, EntityID, RecordID, AddressID, Rating, RatingDate) VALUES " +
+            "(26600001, 2000, 26600001, 9470, 4, '2037-03-05'), (26600002, 2000, 26600001, 9470, 2, '2037-03-06'), " +
+            "(26600003, 2000, 26600002, 9470, 5, '2037-03-07'), (26600004, 2000, 26600002, 9470, 1, '2037-04-01')");
         const string sRatings = "<txtDateFrom>01.03.2037</txtDateFrom><txtDateTo>31.03.2037</txtDateTo>";
         rs = mrsRun(oClientInfo, "WPRatings", sRatings + "<txtEntityID>2000</txtEntityID><cboOrder>RatingDate</cboOrder>" +
             "<txtProductNumberFromExt>P-26f1</txtProductNumberFromExt><txtProductNumberToExt>P-26f2</txtProductNumberToExt>");
@@ -112,6 +118,7 @@ public class ReportRows26ProductionStockShopTests
         rs = mrsRun(oClientInfo, "RatingsAverage", sRatings + "<cboEntityID>2000</cboEntityID><cboOrder>RecordID</cboOrder>");
         Assert.Equal(new[] { "26600001", "26600002" }, gasColumn(rs, "EntityProducts"));
         Assert.Equal(new[] { "3", "5" }, gasColumn(rs, "Rate"));
+        DataMethods2.glDBDelete(oClientInfo, "tdRatings", "RatingID BETWEEN 26600001 AND 26600004");
 
         rs = mrsRun(oClientInfo, "CouponSalesOrderList", "<txtCouponID>26600001</txtCouponID>");
         Assert.Equal(new[] { "GS-26f1", "GS-26f2" }, gasColumn(rs, "CouponNumber"));
