@@ -30,7 +30,7 @@ public class ReportRows26ProductionStockShopTests
     // 042: the work-process bill sums the process's and its resource's times (fixed once, per
     // process by the proof quantity, per piece by the quantity); the order's times and wages are
     // scaled from its 2 pieces to the printed 4; the back-order and release lists show the open
-    // order (not the finalized one, and not before its end).
+    // order (not the finalized one, and not before its end); 043's part usage and work processes.
     [Fact]
     public void ProductionReportsSumTheTimesAndListTheOpenOrders()
     {
@@ -54,6 +54,14 @@ public class ReportRows26ProductionStockShopTests
         Assert.Equal(new[] { "26600001" }, gasColumn(rs, "EntityProductionOrders"));
         Assert.Equal(new[] { "2" }, gasColumn(rs, "StartQuantity"));
         Assert.Equal(new[] { "26600001" }, gasColumn(mrsRun(oClientInfo, "ProductionOrderReleaseList", sLists), "EntityProductionOrders"));
+        // 043: the bills a part goes into with its quantity; the work processes of a number range.
+        rs = mrsRun(oClientInfo, "ProductUsage", "<cboOrder>tdComponents.ComponentNumber</cboOrder><cboShowOption>0</cboShowOption>" +
+            "<txtProductNumberFromExt>P-26011</txtProductNumberFromExt><txtProductNumberToExt>P-26011</txtProductNumberToExt>");
+        Assert.Equal(new[] { "S-26093" }, gasColumn(rs, "ComponentNumber"));
+        Assert.Equal(new[] { "3" }, gasColumn(rs, "Quantity"));
+        rs = mrsRun(oClientInfo, "WorkProcesses", "<txtWorkProcessNumberFromExt>AG-26f1</txtWorkProcessNumberFromExt>" +
+            "<txtWorkProcessNumberToExt>AG-26f1</txtWorkProcessNumberToExt><cboOrder>WorkProcessNumber</cboOrder>");
+        Assert.Equal(new[] { "Fräsen 26f " }, gasColumn(rs, "Bezeichnung"));
         var oList = goReport(oClientInfo, "ProductionOrderBackOrderList");
         string sInfo = "";
         Assert.Equal(0, oList.glGetRptPageCount(oClientInfo, "<DlgParams>" + sLists + "<txtCheckDate>15.05.2037</txtCheckDate></DlgParams>", ref sInfo));
