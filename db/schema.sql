@@ -2418,7 +2418,8 @@ CREATE TABLE IF NOT EXISTS tdBookingDefaultAccounts (AccID integer PRIMARY KEY, 
 
 -- ---------------------------------------------------------------------------------------------
 -- Report lists, part 2 (issue 8): the report classes of 127-131, 133, 134, 136, 138, 139 by their
--- reporting names (the purchase twins of 136's classes and 139's Ratings under a prefix).
+-- reporting names (the purchase twins of 136's classes and 139's Ratings under a prefix; 139's shop
+-- orders under the two names its code tells apart).
 -- ---------------------------------------------------------------------------------------------
 INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
   ('PurchaseTurnoverDays', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverDays', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverDays'),
@@ -2493,7 +2494,8 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
   ('ValuationList', 'dorrador.BusinessTasks.Reporting.StockInventory', 'ValuationList', 'dorrador.BusinessTasks.Reporting.StockInventory.ValuationList'),
   ('WPRatings', 'dorrador.BusinessTasks.Reporting.WebPortal', 'Ratings', 'dorrador.BusinessTasks.Reporting.WebPortal.Ratings'),
   ('RatingsAverage', 'dorrador.BusinessTasks.Reporting.WebPortal', 'RatingsAverage', 'dorrador.BusinessTasks.Reporting.WebPortal.RatingsAverage'),
-  ('WPOnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPOnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal.WPOnlineShopOrders'),
+  ('OnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPOnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal.WPOnlineShopOrders'),
+  ('OnlineShopOpenOrders', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPOnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal.WPOnlineShopOrders'),
   ('WPOrderedProducts', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPOrderedProducts', 'dorrador.BusinessTasks.Reporting.WebPortal.WPOrderedProducts'),
   ('WPWebShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPWebShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal.WPWebShopOrders')
 ON CONFLICT DO NOTHING;
@@ -5752,7 +5754,7 @@ CREATE TABLE IF NOT EXISTS tdMarketingKeys (MarketingKeyID integer PRIMARY KEY, 
 CREATE TABLE IF NOT EXISTS tdWPReportRegions (RegionName varchar(100) PRIMARY KEY, CountryCodes varchar(500));
 CREATE TABLE IF NOT EXISTS tdWPLogStatBrowserTypes (BrowserTypeID integer PRIMARY KEY, UserAgentString varchar(500), UserAgentNotString varchar(500));
 -- Issue 26's orders 26f of March 2037: web-shop order (type 7) WS-26f1 from a shopping cart (2 P-26f1
--- and 1 P-26f2), WS-26f2 without a cart (1 P-26f1), and order AU-26f3 from a cart; WS-26f1's P-26f2
+-- and 1 P-26f2), WS-26f2 without a cart (1 P-26f1), and completed order AU-26f3 from a cart; WS-26f1's P-26f2
 -- redeemed coupon number GS-26f1 of coupon 26600001.
 INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange) VALUES (7, 'Webshop-Bestellung', 'WS', 'SalesOrder')
   ON CONFLICT (OrderType) DO NOTHING;
@@ -5760,6 +5762,7 @@ INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, Customer
   CurrUnit, DivisionNr) VALUES (26600001, 'WS-26f1', 7, 9470, 'K-26f', 'Kunde 26f', '2037-03-05', '2037-03-05', 119, 19, 'EUR', 1),
   (26600002, 'WS-26f2', 7, 9470, 'K-26f', 'Kunde 26f', '2037-03-06', '2037-03-06', 59.5, 9.5, 'EUR', 1),
   (26600003, 'AU-26f3', 2, 9470, 'K-26f', 'Kunde 26f', '2037-03-06', '2037-03-06', 23.8, 3.8, 'EUR', 1) ON CONFLICT DO NOTHING;
+UPDATE tdSalesOrders SET OrderCompleted = -1 WHERE OrderID = 26600003;
 INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, ProductID, ProductNumber, Name1, Quantity, Unit, BaseUnit,
   InternalTurnover, InternalRevenue, CouponNumberID) VALUES
   (26600001, 26600001, 1, '1', 26600001, 'P-26f1', 'Gehäuse 26f', 2, 'Stk', 'Stk', 80, 30, 0),

@@ -14,13 +14,17 @@ string msReport()
     if (dorrador.Sys.Data.DataMethods.gbDBExistsPQ(oClientInfo, "ReportingName", "tsReportingPage", "ReportingName=@RPTName", new dorrador.Sys.Data.QueryParams("RPTName", sReport), dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
         oRpt = dorrador.FrontendSystem.AspReports.SmartReportTools.goGenerateReportPageObject(oClientInfo, sReport);
     if (oRpt == null) return "ERROR;" + HttpUtility.HtmlEncode(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Der Bericht existiert nicht"));
+    sParams = sParams.Replace("<DlgParams>", "<DlgParams><REPORT>" + HttpUtility.HtmlEncode(sReport) + "</REPORT>"); // the report's name, as 071's engine hands it in
     var sb = new StringBuilder("<h1>" + HttpUtility.HtmlEncode(oRpt.gsGetRptCaption(oClientInfo, sParams)) + "</h1>\n<table id=\"Report\">\n<tr>");
     clsRptHeader oHeader = oRpt.goGetRptHeader(oClientInfo, sParams);
     if (oHeader != null) foreach (clsRptHeaderItem oItem in oHeader.gcolGetItems()) sb.Append("<th>" + HttpUtility.HtmlEncode(oItem.sDesc) + "</th>");
     sb.Append("</tr>\n");
     int lPages = oRpt.glGetRptPageCount(oClientInfo, sParams, ref sInfo);
     for (int lPage = 1; lPage <= lPages; lPage++)
-        for (var rs = oRpt.grsGetRptBody(oClientInfo, sParams, lPage); rs != null && !rs.EOF; rs.MoveNext())
+    {
+        var rs = oRpt.grsGetRptBody(oClientInfo, sParams, lPage);
+        if (rs != null) rs.MoveFirst(); // as 071's engine does: a body may come back at its end
+        for (; rs != null && !rs.EOF; rs.MoveNext())
         {
             sb.Append("<tr>");
             for (int i = 0; i < rs.Fields.Count(); i++)
@@ -30,6 +34,7 @@ string msReport()
             }
             sb.Append("</tr>\n");
         }
+    }
     clsRptFooter oFooter = oRpt.goGetRptFooter(oClientInfo, sParams, ref sRepeat);
     if (oFooter != null)
     {

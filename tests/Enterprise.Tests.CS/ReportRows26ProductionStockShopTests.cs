@@ -94,18 +94,19 @@ public class ReportRows26ProductionStockShopTests
         ClientValues.gbClearClientValue(oClientInfo, "StockInventoryImportLog");
     }
 
-    // 139 and 144: the shop orders (from a shopping cart, of any type), the web-shop orders
-    // (type 7, cart or not) and their products summed, the product ratings of a period and their
-    // averages (made here: 084's test clears the product ratings); the orders that redeemed a
-    // coupon's numbers (an unused number without one).
+    // 139 and 144: the shop orders (from a shopping cart, of any type; the open ones not
+    // completed), the web-shop orders (type 7, cart or not) and their products summed, the product
+    // ratings of a period and their averages (made here: 084's test clears the product ratings);
+    // the orders that redeemed a coupon's numbers (an unused number without one).
     [Fact]
     public void WebShopReportsListTheShopOrdersRatingsAndCouponOrders()
     {
         var oClientInfo = goSession();
         const string sMarch = "<chkAllDivisions>-1</chkAllDivisions><txtFromDate>01.03.2037</txtFromDate><txtToDate>31.03.2037</txtToDate>";
-        var rs = mrsRun(oClientInfo, "WPOnlineShopOrders", sMarch + "<cboOrder>tdSalesOrders.OrderNumber</cboOrder>");
+        var rs = mrsRun(oClientInfo, "OnlineShopOrders", sMarch + "<cboOrder>tdSalesOrders.OrderNumber</cboOrder>");
         Assert.Equal(new[] { "AU-26f3", "WS-26f1" }, gasColumn(rs, "OrderNumber"));
         Assert.Equal(new[] { "20", "100" }, gasColumn(rs, "Netto"));
+        Assert.Equal(new[] { "WS-26f1" }, gasColumn(mrsRun(oClientInfo, "OnlineShopOpenOrders", sMarch + "<cboOrder>tdSalesOrders.OrderNumber</cboOrder>"), "OrderNumber"));
         rs = mrsRun(oClientInfo, "WPWebShopOrders", sMarch + "<cboOrder>tdSalesOrders.OrderNumber</cboOrder>");
         Assert.Equal(new[] { "WS-26f1", "WS-26f2" }, gasColumn(rs, "OrderNumber"));
         rs = mrsRun(oClientInfo, "WPOrderedProducts", "<chkAllDivisions>-1</chkAllDivisions><txtDateFrom>01.03.2037</txtDateFrom><txtDateTo>31.03.2037</txtDateTo>" +
