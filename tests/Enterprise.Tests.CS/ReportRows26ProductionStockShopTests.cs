@@ -28,8 +28,8 @@ public class ReportRows26ProductionStockShopTests
     }
 
     // 042: the work-process bill sums the process's and its resource's times (fixed once, per
-    // process by the proof quantity, per piece by the quantity); the order's times and wages are
-    // scaled from its 2 pieces to the printed 4; the back-order and release lists show the open
+    // process by the proof quantity, per piece by the quantity); the order's positions, times and
+    // wages are scaled from its 2 pieces to the printed 4; the back-order and release lists show the open
     // order (not the finalized one, and not before its end); 043's part usage and work processes.
     [Fact]
     public void ProductionReportsSumTheTimesAndListTheOpenOrders()
@@ -46,6 +46,10 @@ public class ReportRows26ProductionStockShopTests
         Assert.Equal(new[] { "94", "60", "20", "14" }, masGroupFooter(oClientInfo, "ManufacturingComponents", sBill, 26600001, 9));
 
         const string sOrder = "<txtOrderNumber>26600001</txtOrderNumber><txtOrderPrintQuantity>4</txtOrderPrintQuantity>";
+        Assert.Equal(new[] { "16" }, gasColumn(mrsRun(oClientInfo, "ProductionOrderPosProdComp", sOrder), "CalcQuantity"));
+        rs = mrsRun(oClientInfo, "ProductionOrderPosWorkprocess", sOrder);
+        Assert.Equal(new[] { "4" }, gasColumn(rs, "CalcQuantity"));
+        Assert.Equal(new[] { "26600001" }, gasColumn(rs, "WorkProcessID"));
         Assert.Equal(new[] { "240", "40" }, gasColumn(mrsRun(oClientInfo, "ProductionOrderPosWorkprocessTimes", sOrder), "TimeValue"));
         Assert.Equal(new[] { "50" }, gasColumn(mrsRun(oClientInfo, "ProductionOrderPosWorkprocessCosts", sOrder), "CostValue"));
 
