@@ -4502,13 +4502,14 @@ CREATE TABLE IF NOT EXISTS tdWorkProcessResourceTimes (WorkProcessResourceTimeID
   ResourceID integer NOT NULL DEFAULT 0, TimeTypeID integer NOT NULL DEFAULT 0, BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0,
   CostTypeID integer NOT NULL DEFAULT 0, WagePerTime numeric(19,4) NOT NULL DEFAULT 0, WageTimeUnit varchar(20));
 -- Issue 26's bill S-26f1 (product P-26f1): 4 pieces of P-26f2 and work process AG-26f1 (milling on
--- resource Fräse 26f) with a fixed time of 60 s, 10 s a process and 5 s a piece, and 2 s a piece on
+-- resource Fräse 26f at work center AP-26f1) with a fixed time of 60 s, 10 s a process and 5 s a piece, and 2 s a piece on
 -- the resource; bill S-26f2 holds P-26f2 alone.
 INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, BaseUnit) VALUES (26600001, 'P-26f1', 'Gehäuse 26f', 'Stk'),
   (26600002, 'P-26f2', 'Schraube 26f', 'Stk') ON CONFLICT DO NOTHING;
 INSERT INTO tdComponents (ComponentID, ComponentNumber, DescriptionText, ProductID, ComponentUnit, BaseUnit) VALUES
   (26600001, 'S-26f1', 'Gehäuse 26f', 26600001, 'Stk', 'Stk'), (26600002, 'S-26f2', 'Schrauben 26f', 26600002, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
-INSERT INTO tdWorkProcesses (WorkProcessID, WorkProcessNumber, Name1) VALUES (26600001, 'AG-26f1', 'Fräsen 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkcenters (WorkcenterID, WorkCenterNumber, Name1) VALUES (26600001, 'AP-26f1', 'Fräszentrum 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkProcesses (WorkProcessID, WorkProcessNumber, Name1, WorkCenterID) VALUES (26600001, 'AG-26f1', 'Fräsen 26f', 26600001) ON CONFLICT DO NOTHING;
 INSERT INTO tdResources (ResourceID, ResourceDesc) VALUES (26600001, 'Fräse 26f') ON CONFLICT DO NOTHING;
 INSERT INTO tdWorkProcessResources (WorkProcessID, ResourceID, Quantity) SELECT 26600001, 26600001, 1
   WHERE NOT EXISTS (SELECT 1 FROM tdWorkProcessResources WHERE WorkProcessID=26600001);

@@ -30,7 +30,8 @@ public class ReportRows26ProductionStockShopTests
     // 042: the work-process bill sums the process's and its resource's times (fixed once, per
     // process by the proof quantity, per piece by the quantity); the order's positions, times and
     // wages are scaled from its 2 pieces to the printed 4; the back-order and release lists show the open
-    // order (not the finalized one, and not before its end); 043's part usage and work processes.
+    // order (not the finalized one, and not before its end); 043's part usage, work processes and
+    // work centers.
     [Fact]
     public void ProductionReportsSumTheTimesAndListTheOpenOrders()
     {
@@ -66,6 +67,9 @@ public class ReportRows26ProductionStockShopTests
         rs = mrsRun(oClientInfo, "WorkProcesses", "<txtWorkProcessNumberFromExt>AG-26f1</txtWorkProcessNumberFromExt>" +
             "<txtWorkProcessNumberToExt>AG-26f1</txtWorkProcessNumberToExt><cboOrder>WorkProcessNumber</cboOrder>");
         Assert.Equal(new[] { "Fräsen 26f " }, gasColumn(rs, "Bezeichnung"));
+        Assert.Equal(new[] { "AP-26f1" }, gasColumn(rs, "WorkCenterNumber"));
+        rs = mrsRun(oClientInfo, "WorkCenters", "<txtWorkcenterFromExt>AP-26f1</txtWorkcenterFromExt><txtWorkcenterToExt>AP-26f1</txtWorkcenterToExt><cboOrder>WorkCenterNumber</cboOrder>");
+        Assert.Equal(new[] { "Fräszentrum 26f " }, gasColumn(rs, "Bezeichnung"));
         var oList = goReport(oClientInfo, "ProductionOrderBackOrderList");
         string sInfo = "";
         Assert.Equal(0, oList.glGetRptPageCount(oClientInfo, "<DlgParams>" + sLists + "<txtCheckDate>15.05.2037</txtCheckDate></DlgParams>", ref sInfo));
