@@ -2285,7 +2285,7 @@ CREATE TABLE IF NOT EXISTS tdResourcePlanningAllocation (PlanningID integer, Pla
   ResourceMasterID integer NOT NULL DEFAULT 0, State integer NOT NULL DEFAULT 0, Priority integer, AllocationReminderDate timestamp,
   PRIMARY KEY (PlanningID, PlanningAllocationID));
 CREATE TABLE IF NOT EXISTS tdComponents (ComponentID integer PRIMARY KEY, DescriptionText varchar(255), DrawingNumber varchar(100),
-  CreationDate timestamp, ChangeDate timestamp, ChangeReason varchar(255));
+  CreationDate timestamp, ChangeDate timestamp, ChangeReason varchar(255), ComponentNumber varchar(50));
 ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS ComponentID integer NOT NULL DEFAULT 0;
 -- The time models (their entries are in section 021's tdTimeModelEntries) that a resource has
 -- itself or takes from its resource type.
@@ -2423,7 +2423,8 @@ CREATE TABLE IF NOT EXISTS tdBookingDefaultAccounts (AccID integer PRIMARY KEY, 
 
 -- ---------------------------------------------------------------------------------------------
 -- Report lists, part 2 (issue 8): the report classes of 127-131, 133, 134, 136, 138, 139 by their
--- reporting names (the purchase twins of 136's classes and 139's Ratings under a prefix).
+-- reporting names (the purchase twins of 136's classes and 139's Ratings under a prefix; 139's shop
+-- orders under the two names its code tells apart).
 -- ---------------------------------------------------------------------------------------------
 INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
   ('PurchaseTurnoverDays', 'dorrador.BusinessTasks.Reporting.PurchaseStat', 'TurnoverDays', 'dorrador.BusinessTasks.Reporting.PurchaseStat.TurnoverDays'),
@@ -2498,7 +2499,8 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
   ('ValuationList', 'dorrador.BusinessTasks.Reporting.StockInventory', 'ValuationList', 'dorrador.BusinessTasks.Reporting.StockInventory.ValuationList'),
   ('WPRatings', 'dorrador.BusinessTasks.Reporting.WebPortal', 'Ratings', 'dorrador.BusinessTasks.Reporting.WebPortal.Ratings'),
   ('RatingsAverage', 'dorrador.BusinessTasks.Reporting.WebPortal', 'RatingsAverage', 'dorrador.BusinessTasks.Reporting.WebPortal.RatingsAverage'),
-  ('WPOnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPOnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal.WPOnlineShopOrders'),
+  ('OnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPOnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal.WPOnlineShopOrders'),
+  ('OnlineShopOpenOrders', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPOnlineShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal.WPOnlineShopOrders'),
   ('WPOrderedProducts', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPOrderedProducts', 'dorrador.BusinessTasks.Reporting.WebPortal.WPOrderedProducts'),
   ('WPWebShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal', 'WPWebShopOrders', 'dorrador.BusinessTasks.Reporting.WebPortal.WPWebShopOrders')
 ON CONFLICT DO NOTHING;
@@ -2918,7 +2920,17 @@ ALTER TABLE tdSmartReportFields ADD COLUMN IF NOT EXISTS ReportID integer;
 ALTER TABLE tdSmartReportFormats ADD COLUMN IF NOT EXISTS FormatDesc varchar(255);
 CREATE TABLE IF NOT EXISTS tdSmartReportFieldTexts (FieldID integer, TextName varchar(100), LanguageID varchar(10), TextContent text);
 CREATE TABLE IF NOT EXISTS tdSmartReportFormatStyles (FormatID integer, StyleTag varchar(100), StyleContent text);
-CREATE TABLE IF NOT EXISTS tdStandardSmartReports (ReportID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdStandardSmartReports (ReportID integer PRIMARY KEY, ReportName varchar(100), VersionNumber integer NOT NULL DEFAULT 0);
+-- A show condition of a report combining others (each possibly inverted), exported and imported with it.
+CREATE TABLE IF NOT EXISTS tdSmartReportShowConditionCombinations (ConditionID integer NOT NULL, CombinationConditionID integer NOT NULL,
+  Invert smallint NOT NULL DEFAULT 0);
+-- 071's standard report templates (a file under the application path each, with the menus of an
+-- entity that offer it), imported when a workplace starts unless the current version is there.
+CREATE TABLE IF NOT EXISTS tsStandardSmartReports (ReportName varchar(100) PRIMARY KEY, VersionNumber integer NOT NULL DEFAULT 0,
+  TemplatePath varchar(255), AppCallEntityName varchar(50), AppCallContextMenu smallint NOT NULL DEFAULT 0,
+  AppCallDataMenu smallint NOT NULL DEFAULT 0, AppCallInfoMenu smallint NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName)
+VALUES ('Workplace', 'WorkplaceStart', 1, 71, 3, 'dorrador.FrontendSystem.AspReports', 'dorrador.FrontendSystem.AspReports.StandardReportImportEvent');
 INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DBOwnerField)
   VALUES ('SmartReports', 6250, 'tdSmartReports', 'ReportID', 1, 'Owner') ON CONFLICT DO NOTHING;
 INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('SmartReports', 'Berichte', 'SmartReports', -1);
@@ -2963,7 +2975,9 @@ ALTER TABLE tdWorkProcesses ADD COLUMN IF NOT EXISTS WorkProcessNumber varchar(5
 -- 052's work processes hold the resources they use (042's report lists them per resource)
 CREATE TABLE IF NOT EXISTS tdWorkProcessResources (WorkProcessID integer NOT NULL, ResourceID integer NOT NULL, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   ResourceGroupID integer NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdComponentTimeTypes (ComponentTimeTypeID integer PRIMARY KEY, TimeDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdComponentTimeTypes (ComponentTimeTypeID integer PRIMARY KEY, TimeDesc varchar(100),
+  IsFixedAll smallint NOT NULL DEFAULT 0, IsFixedPerProcess smallint NOT NULL DEFAULT 0, IsTimePerUnit smallint NOT NULL DEFAULT 0,
+  IsCalculated smallint NOT NULL DEFAULT 0, TimeCalculation varchar(255), BaseTimeUnit varchar(20));
 ALTER TABLE tdResourcePlannings ADD COLUMN IF NOT EXISTS IsReadOnly smallint NOT NULL DEFAULT 0;
 -- The calendar allocations of a planning (121 Planning.bDelete removes them with the planning).
 CREATE TABLE IF NOT EXISTS tdResourceAllocation (AllocationID integer PRIMARY KEY, AllocationPlanID integer NOT NULL DEFAULT 0,
@@ -3378,6 +3392,25 @@ ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS Unit integer NOT NULL DEFAULT 0
 -- 138 inventory reports: an inventory's division and memo, a position's count date and counter
 ALTER TABLE tdInventory ADD COLUMN IF NOT EXISTS DivisionID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Memo text;
 ALTER TABLE tdInventoryPos ADD COLUMN IF NOT EXISTS CountDate timestamp, ADD COLUMN IF NOT EXISTS CountUser varchar(50);
+-- A supplier's order number of one variant of a product (the counting list's all-variants mode).
+CREATE TABLE IF NOT EXISTS tdProductSupplierVariants (ProductID integer NOT NULL, VariantID integer NOT NULL, SupplierID integer NOT NULL DEFAULT 0,
+  ProductPurchaseNumber varchar(100));
+-- Issue 26's inventory 26f of P-26f3 (variants rot 26f, blau 26f; main supplier 26600001 orders it as
+-- LN-26f3, the red one as LN-26f3-rot).
+INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, BaseUnit, MainSupplier) VALUES (26600003, 'P-26f3', 'Kappe 26f', 'Stk', 26600001)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductVariants (VariantID, ProductID, VariantDesc) VALUES (26600001, 26600003, 'rot 26f'), (26600002, 26600003, 'blau 26f')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductSuppliers (ProductID, SupplierID, ProductPurchaseNumber) SELECT 26600003, 26600001, 'LN-26f3'
+  WHERE NOT EXISTS (SELECT 1 FROM tdProductSuppliers WHERE ProductID=26600003);
+INSERT INTO tdProductSupplierVariants (ProductID, VariantID, SupplierID, ProductPurchaseNumber) SELECT 26600003, 26600001, 26600001, 'LN-26f3-rot'
+  WHERE NOT EXISTS (SELECT 1 FROM tdProductSupplierVariants WHERE ProductID=26600003);
+INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID) VALUES (26600001, 'Lager 26f', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdInventory (InventoryID, InventoryDesc, CountDate, WarehouseID) VALUES (26600001, 'Inventur 26f', '2037-12-30', 26600001) ON CONFLICT DO NOTHING;
+INSERT INTO tdInventoryPos (PosID, InventoryID, InventoryPosID, ProductID, WarehouseID, BalanceSystem, Unit) VALUES
+  (26600001, 26600001, 1, 26600003, 26600001, 5, 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdInventoryPosVariant (PosID, PosVariantID, VariantID, BalanceSystem) SELECT 26600001, 26600001, 26600001, 3
+  WHERE NOT EXISTS (SELECT 1 FROM tdInventoryPosVariant WHERE PosID=26600001);
 INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID) VALUES (26500001, 'Lager 26b', 0) ON CONFLICT DO NOTHING;
 INSERT INTO tdInventory (InventoryID, InventoryDesc, CountDate, WarehouseID, DivisionID, Memo, IsClosed, CloseDate) VALUES
   (26500001, 'Inventur 26b', '2019-12-30', 26500001, 1, 'Jahresinventur 26b', -1, '2019-12-31') ON CONFLICT DO NOTHING;
@@ -4463,6 +4496,38 @@ INSERT INTO tdWorkProcessResources (WorkProcessID, ResourceID, Quantity)
   WHERE NOT EXISTS (SELECT 1 FROM tdWorkProcessResources WHERE WorkProcessID=26500001);
 INSERT INTO tdComponents (ComponentID, DescriptionText) VALUES (26500001, 'Stückliste 26b') ON CONFLICT DO NOTHING;
 INSERT INTO tdComponentPos (ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentID) VALUES (26500001, 3, 26500001, 26500001) ON CONFLICT DO NOTHING;
+-- The times of a work process and of its resources, each of a time type (fixed, per process or per
+-- piece), that the work-process bills of materials (ManufacturingComponents) sum.
+CREATE TABLE IF NOT EXISTS tdWorkProcessTimes (WorkProcessTimeID integer PRIMARY KEY, WorkProcessID integer NOT NULL DEFAULT 0,
+  TimeTypeID integer NOT NULL DEFAULT 0, BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0, CostTypeID integer NOT NULL DEFAULT 0,
+  WagePerTime numeric(19,4) NOT NULL DEFAULT 0, WageTimeUnit varchar(20));
+CREATE TABLE IF NOT EXISTS tdWorkProcessResourceTimes (WorkProcessResourceTimeID integer PRIMARY KEY, WorkProcessID integer NOT NULL DEFAULT 0,
+  ResourceID integer NOT NULL DEFAULT 0, TimeTypeID integer NOT NULL DEFAULT 0, BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0,
+  CostTypeID integer NOT NULL DEFAULT 0, WagePerTime numeric(19,4) NOT NULL DEFAULT 0, WageTimeUnit varchar(20));
+-- Issue 26's bill S-26f1 (product P-26f1): 4 pieces of P-26f2 and work process AG-26f1 (milling on
+-- resource Fräse 26f at work center AP-26f1) with a fixed time of 60 s, 10 s a process and 5 s a piece, and 2 s a piece on
+-- the resource; bill S-26f2 holds P-26f2 alone.
+INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, BaseUnit) VALUES (26600001, 'P-26f1', 'Gehäuse 26f', 'Stk'),
+  (26600002, 'P-26f2', 'Schraube 26f', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponents (ComponentID, ComponentNumber, DescriptionText, ProductID, ComponentUnit, BaseUnit) VALUES
+  (26600001, 'S-26f1', 'Gehäuse 26f', 26600001, 'Stk', 'Stk'), (26600002, 'S-26f2', 'Schrauben 26f', 26600002, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkcenters (WorkcenterID, WorkCenterNumber, Name1) VALUES (26600001, 'AP-26f1', 'Fräszentrum 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkProcesses (WorkProcessID, WorkProcessNumber, Name1, WorkCenterID) VALUES (26600001, 'AG-26f1', 'Fräsen 26f', 26600001) ON CONFLICT DO NOTHING;
+INSERT INTO tdResources (ResourceID, ResourceDesc) VALUES (26600001, 'Fräse 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkProcessResources (WorkProcessID, ResourceID, Quantity) SELECT 26600001, 26600001, 1
+  WHERE NOT EXISTS (SELECT 1 FROM tdWorkProcessResources WHERE WorkProcessID=26600001);
+INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ComponentPosTypeID, ReferenceKeyID, PosIndex, Quantity, ComponentPosUnit, BaseUnit) VALUES
+  (26600001, 26600001, 2, 26600002, 1, 4, 'Stk', 'Stk'), (26600002, 26600001, 3, 26600001, 2, 1, 'Stk', 'Stk'),
+  (26600003, 26600002, 2, 26600002, 1, 1, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponentTimeTypes (ComponentTimeTypeID, TimeDesc, IsFixedAll, IsFixedPerProcess, IsTimePerUnit) VALUES
+  (26600001, 'Rüsten 26f', -1, 0, 0), (26600002, 'Prozess 26f', 0, -1, 0), (26600003, 'Stück 26f', 0, 0, -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkProcessTimes (WorkProcessTimeID, WorkProcessID, TimeTypeID, BaseTimeValue) VALUES (26600001, 26600001, 26600001, 60),
+  (26600002, 26600001, 26600002, 10), (26600003, 26600001, 26600003, 5) ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkProcessResourceTimes (WorkProcessResourceTimeID, WorkProcessID, ResourceID, TimeTypeID, BaseTimeValue) VALUES
+  (26600001, 26600001, 26600001, 26600003, 2) ON CONFLICT DO NOTHING;
+-- P-26f1's plannings (137's availability list): 5 needed on 1 May 2037, 3 coming on 2 May, 4 needed in August.
+INSERT INTO tdProductPlanning (PlanningID, ProductID, DeliveryDate, Quantity, DivisionNr) VALUES (26600001, 26600001, '2037-05-01', 5, 1),
+  (26600002, 26600001, '2037-05-02', -3, 1), (26600003, 26600001, '2037-08-01', 4, 1) ON CONFLICT DO NOTHING;
 ALTER TABLE tdComponentPosTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(100);
 INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (9421, 'PA-9421', 9381, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
 INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,
@@ -4477,7 +4542,9 @@ INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID,
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdBlanketOrders (BlanketOrderID integer PRIMARY KEY, CustomerID integer NOT NULL DEFAULT 0,
   SalesOrderID integer NOT NULL DEFAULT 0, BlanketOrderNumber varchar(50), BlanketOrderDesc varchar(255), CreationDate timestamp,
-  CreationUser varchar(50), OrderDateFrom timestamp, OrderDateTo timestamp);
+  CreationUser varchar(50), OrderDateFrom timestamp, OrderDateTo timestamp, BlanketOrderGroup varchar(100));
+-- The groups of blanket orders (a tree, as the open blanket orders' group filter reads it).
+CREATE TABLE IF NOT EXISTS tdBlanketOrderGroups (BlanketOrderGroupName varchar(100) PRIMARY KEY, BlanketOrderGroupTree varchar(255));
 CREATE TABLE IF NOT EXISTS tdBlanketOrderProducts (BlanketOrderProductID integer PRIMARY KEY, BlanketOrderID integer NOT NULL DEFAULT 0,
   ProductID integer NOT NULL DEFAULT 0, InitialSalesOrderPosID integer NOT NULL DEFAULT 0, UseNewPrice smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdBlanketOrderProductPos (ProductPosID integer PRIMARY KEY, BlanketOrderProductID integer NOT NULL DEFAULT 0,
@@ -4503,6 +4570,27 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
   ('SalesBlanketOrder', 'dorrador.BusinessTasks.Sales.BlanketOrders', 'RptBlanketOrder', 'dorrador.BusinessTasks.Sales.BlanketOrders.RptBlanketOrder'),
   ('SalesOpenBlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders', 'RptOpenBlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders.RptOpenBlanketOrders')
   ON CONFLICT DO NOTHING;
+-- Issue 26's blanket orders 26f of customer 9470 (group Rahmen 26f): RA-26f1 over 10 P-26f1 (200) with
+-- call-off 1 (4, ordered by AU-26f12) and call-off 2 (6, open); RA-26f2 over 5 P-26f2, all called
+-- off and delivered.
+INSERT INTO tdBlanketOrderGroups VALUES ('Rahmen 26f', '26f;') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, OrderDate, BookingDate, DivisionNr) VALUES
+  (26600011, 'RA-26f1', 5, 9470, '2037-04-01', '2037-04-01', 1), (26600012, 'AU-26f12', 2, 9470, '2037-04-15', '2037-04-15', 1),
+  (26600013, 'RA-26f2', 5, 9470, '2037-04-01', '2037-04-01', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosIndex, ProductID, ProductNumber, Quantity, BaseQuantity, InternalTurnover, DeliveryDate) VALUES
+  (26600011, 26600011, 1, 26600001, 'P-26f1', 10, 10, 200, NULL), (26600012, 26600012, 1, 26600001, 'P-26f1', 4, 4, 80, '2037-05-02'),
+  (26600013, 26600013, 1, 26600002, 'P-26f2', 5, 5, 50, NULL) ON CONFLICT DO NOTHING;
+INSERT INTO tdBlanketOrders (BlanketOrderID, CustomerID, SalesOrderID, BlanketOrderNumber, OrderDateFrom, OrderDateTo, BlanketOrderGroup) VALUES
+  (26600001, 9470, 26600011, 'RA-26f1', '2037-04-01', '2037-12-31', 'Rahmen 26f'),
+  (26600002, 9470, 26600013, 'RA-26f2', '2037-04-01', '2037-12-31', 'Rahmen 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdBlanketOrderProducts (BlanketOrderProductID, BlanketOrderID, ProductID, InitialSalesOrderPosID) VALUES
+  (26600001, 26600001, 26600001, 26600011), (26600002, 26600002, 26600002, 26600013) ON CONFLICT DO NOTHING;
+INSERT INTO tdBlanketOrderProductPos (ProductPosID, BlanketOrderProductID, BlanketOrderID, Quantity, DeliveryDate, MainPosID, SalesOrderPosIDOrder,
+  TextDesc) VALUES (26600001, 26600001, 26600001, 4, '2037-05-01', 26600001, 26600012, 'Abruf 1'),
+  (26600002, 26600001, 26600001, 6, '2037-06-01', 26600001, NULL, 'Abruf 2'),
+  (26600003, 26600002, 26600002, 5, '2037-05-01', 26600002, NULL, 'Abruf RA-26f2') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderMainPos (MainPositionID, InitialOrderID, ProductID, State1, State2, State3) VALUES
+  (26600001, 26600011, 26600001, 4, 0, 0), (26600002, 26600013, 26600002, 5, 5, 5) ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 047 FrontendApp.ShopConnectorMagento.V2_3 (and the shop-connector framework it calls): the
@@ -4815,6 +4903,31 @@ CREATE TABLE IF NOT EXISTS tdPOSOpenItemPayments (OpenItemID integer NOT NULL, P
 CREATE TABLE IF NOT EXISTS tdPOSClose (CloseID integer PRIMARY KEY, PointOfSaleID integer NOT NULL DEFAULT 0, CloseDate timestamp,
   EmployeeID integer, CloseNumber integer);
 CREATE TABLE IF NOT EXISTS tdPOSCloseSalesOrders (CloseID integer NOT NULL, OrderID integer NOT NULL);
+-- A closing's amounts per payment condition and currency: the till's, the counted and the removed.
+CREATE TABLE IF NOT EXISTS tdPOSCloseResults (CloseID integer NOT NULL, PaymentConditionID integer NOT NULL, CurrUnit varchar(10),
+  AmountPOS numeric(19,4) NOT NULL DEFAULT 0, AmountCounted numeric(19,4) NOT NULL DEFAULT 0, AmountRemoved numeric(19,4) NOT NULL DEFAULT 0);
+-- Issue 26's closings 26f of till 9460 (payment condition Bar 26f): the day before 500 counted,
+-- 300 removed; the day 450 in the till, 440 counted, 100 removed, with 50 paid in and 20 paid out
+-- (and 7 paid in after the closing).
+INSERT INTO tdPaymentConditions (ConditionID, ConditionDesc) VALUES (26600001, 'Bar 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdPOSClose (CloseID, PointOfSaleID, CloseDate, EmployeeID, CloseNumber) VALUES (26600001, 9460, '2037-06-01 18:00', 9770, 1),
+  (26600002, 9460, '2037-06-02 18:00', 9770, 2) ON CONFLICT DO NOTHING;
+INSERT INTO tdPOSCloseResults (CloseID, PaymentConditionID, CurrUnit, AmountPOS, AmountCounted, AmountRemoved)
+  SELECT * FROM (VALUES (26600001, 26600001, 'EUR', 500, 500, 300), (26600002, 26600001, 'EUR', 450, 440, 100)) v
+  WHERE NOT EXISTS (SELECT 1 FROM tdPOSCloseResults WHERE CloseID=26600001);
+INSERT INTO tdPOSPayingInOut (PayingInOutID, PointOfSaleID, CreationDate, IsPayingOut, Amount, CurrUnit) VALUES
+  (26600001, 9460, '2037-06-02 10:00', 0, 50, 'EUR'), (26600002, 9460, '2037-06-02 11:00', -1, 20, 'EUR'),
+  (26600003, 9460, '2037-06-03 10:00', 0, 7, 'EUR') ON CONFLICT DO NOTHING;
+-- The closing's receipts KB-26f1 (119 at 19 %, 10.70 at 7 %) and KB-26f2 (59.50 at 19 %), gross prices,
+-- and order AU-26f3 (no financial document) in it.
+INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, OrderDate, BookingDate, CurrUnit, PriceType, DivisionNr) VALUES
+  (26600021, 'KB-26f1', 20, 9470, '2037-06-02', '2037-06-02', 'EUR', -1, 1), (26600022, 'KB-26f2', 20, 9470, '2037-06-02', '2037-06-02', 'EUR', -1, 1)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderTaxes (OrderID, TaxKey, TaxRate, TaxBase, TaxValue) SELECT * FROM (VALUES (26600021, 1, 19, 119, 19),
+  (26600021, 2, 7, 10.70, 0.70), (26600022, 1, 19, 59.50, 9.50), (26600003, 1, 19, 23.80, 3.80)) v
+  WHERE NOT EXISTS (SELECT 1 FROM tdSalesOrderTaxes WHERE OrderID=26600021);
+INSERT INTO tdPOSCloseSalesOrders (CloseID, OrderID) SELECT * FROM (VALUES (26600002, 26600021), (26600002, 26600022), (26600002, 26600003)) v
+  WHERE NOT EXISTS (SELECT 1 FROM tdPOSCloseSalesOrders WHERE CloseID=26600002);
 INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
   ('POSClose', 'dorrador.BusinessTasks.Sales.POS', 'ClosePOSReport', 'dorrador.BusinessTasks.Sales.POS.ClosePOSReport'),
   ('POSMovements', 'dorrador.BusinessTasks.Sales.POS', 'MovementsReport', 'dorrador.BusinessTasks.Sales.POS.MovementsReport'),
@@ -4959,6 +5072,11 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
 CREATE TABLE IF NOT EXISTS tdOrderMailingLog (BatchID integer PRIMARY KEY, CreationUser varchar(50), CreationDate timestamp, EntityID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdOrderMailingLogPos (PosID integer PRIMARY KEY, BatchID integer, OrderID integer, MailID integer NOT NULL DEFAULT 0,
   EMail varchar(80), ErrorText text);
+-- Issue 26's mailing batch 26f of February 2037 (user ADM, sales orders): WS-26f1 mailed, AU-26f3
+-- refused for want of an address.
+INSERT INTO tdOrderMailingLog (BatchID, CreationUser, CreationDate, EntityID) VALUES (26600001, 'ADM', '2037-02-01 09:00', 3000) ON CONFLICT DO NOTHING;
+INSERT INTO tdOrderMailingLogPos (PosID, BatchID, OrderID, EMail, ErrorText) VALUES (26600001, 26600001, 26600001, 'kunde26f@example.org', NULL),
+  (26600002, 26600001, 26600003, NULL, 'Keine E-Mail-Adresse 26f') ON CONFLICT DO NOTHING;
 ALTER TABLE tdMailTemplates ADD COLUMN IF NOT EXISTS MailTemplateFromAlias varchar(255);
 INSERT INTO tdMailTemplates (MailTemplateID, MailTemplateFrom) VALUES (11401, 'ordermail114@example.org') ON CONFLICT DO NOTHING;
 INSERT INTO tdMailTemplateTexts (MailTemplateID, TemplateLanguage, MailTemplateSubject, TemplateText)
@@ -5159,6 +5277,29 @@ CREATE TABLE IF NOT EXISTS tdProductionOrderPositionTimes (OrderPosTimeID intege
   TimeTypeID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionCosts (OrderPosCostID integer PRIMARY KEY, ProductionOrderPosID integer NOT NULL DEFAULT 0,
   CostTypeID integer NOT NULL DEFAULT 0, CostValue numeric(19,4) NOT NULL DEFAULT 0);
+-- Issue 26's production order PA-26f1 (042's reports) of bill S-26f1 for 2 pieces: 8 P-26f2 and work
+-- process AG-26f1 with 120 s setup and 20 s piece time in all, and 25.00 wages.
+INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (26600001, 'PA-26f1', 26600001, 'Stk', 'Stk')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,
+  ComponentPosUnit, ComponentBaseQuantity) VALUES (26600001, 26600001, 1, 26600001, 2, 26600002, 8, 'Stk', 4),
+  (26600002, 26600001, 2, 26600002, 3, 26600001, 2, 'Stk', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, IsPosState, IsStart) VALUES (26600001, 'Arbeitsgang angelegt 26f', 1, 3, -1, -1)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositionStates (ProductionOrderPositionStateID, ProductionOrderPosID, ProductionOrderID, StateID, Quantity) VALUES
+  (26600001, 26600002, 26600001, 26600001, 2) ON CONFLICT DO NOTHING;
+-- PA-26f1 started and released for 2 pieces (head states Angelegt and Freigegeben 26f) from 10 May 2037
+-- to its end on 20 May; PA-26f2 of the same bill likewise, but finalized.
+INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, IsOrderState, IsRelease) VALUES (26600002, 'Freigegeben 26f', 2, -1, -1)
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit, EndDate, IsFinalized) VALUES
+  (26600002, 'PA-26f2', 26600001, 'Stk', 'Stk', '2037-05-20', -1) ON CONFLICT DO NOTHING;
+UPDATE tdProductionOrders SET EndDate = '2037-05-20' WHERE ProductionOrderID = 26600001;
+INSERT INTO tdProductionOrderStates (ProductionOrderStateID, ProductionOrderID, StateID, Quantity, StartDate, EndDate) VALUES
+  (26600001, 26600001, 9381, 2, '2037-05-10', '2037-05-20'), (26600002, 26600001, 26600002, 2, '2037-05-10', '2037-05-20'),
+  (26600003, 26600002, 9381, 2, '2037-05-10', '2037-05-20'), (26600004, 26600002, 26600002, 2, '2037-05-10', '2037-05-20') ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositionTimes (OrderPosTimeID, ProductionOrderPosID, BaseTimeValue, TimeValue, TimeTypeID) VALUES
+  (26600001, 26600002, 60, 120, 26600001), (26600002, 26600002, 5, 20, 26600003) ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateTimes (POPosStateTimeID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
   PosTimeID integer NOT NULL DEFAULT 0, TimeValue numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateCosts (POPosStateCostID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
@@ -5189,6 +5330,10 @@ CREATE TABLE IF NOT EXISTS tdProductionOrderCosts (ProductionCostID integer PRIM
   ProductionOrderPosID integer NOT NULL DEFAULT 0, ProductionOrderPosStateID integer NOT NULL DEFAULT 0, CostTypeID integer NOT NULL DEFAULT 0,
   CostValue numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0);
 INSERT INTO tdCostTypes (CostTypeID, CostTypeDesc, IsCostPerUnit) VALUES (9381, 'Material', -1) ON CONFLICT DO NOTHING;
+-- The wages of issue 26's production order PA-26f1 (042).
+INSERT INTO tdCostTypes (CostTypeID, CostTypeDesc, CostDesc) VALUES (26600001, 'Lohn 26f', 'Lohn 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositionCosts (OrderPosCostID, ProductionOrderPosID, CostTypeID, CostValue) VALUES (26600001, 26600002, 26600001, 25)
+  ON CONFLICT DO NOTHING;
 INSERT INTO tdProductCostTypes (ProductID, CostTypeID, CostValue) VALUES (9382, 9381, 2.5) ON CONFLICT DO NOTHING;
 
 -- 071 jobs (printing): the PDF of a report reads its background/append documents (066); an image
@@ -5616,6 +5761,34 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('Workplace_Permissions', 'MainTree', 2, 26, 4, 'dorrador.FrontendApp.Print', 'dorrador.FrontendApp.Print.MenuTree'),
   ('TimerService', 'Timer', 1, 26, 4, 'dorrador.BusinessTasks.Reporting.WebPortal', 'dorrador.BusinessTasks.Reporting.WebPortal.TimerFillCountryCode')
   ON CONFLICT DO NOTHING;
+-- 139's web-portal text groups (the text ratings' group filter) and what its log filters
+-- (ToolFunctions) read: the visitor log, marketing keys, report regions and browser types.
+CREATE TABLE IF NOT EXISTS tdWPTextGroups (GroupName varchar(100) PRIMARY KEY, GroupTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdWPLog (LogID integer PRIMARY KEY, AddressID integer, FirstHit timestamp, RemoteIP varchar(50), UserAgent varchar(500),
+  BrowserType integer, CountryCode varchar(10), MarketingKey integer, RepeatVisitor smallint NOT NULL DEFAULT 0, Referer varchar(500),
+  RefererShort varchar(255));
+CREATE TABLE IF NOT EXISTS tdMarketingKeys (MarketingKeyID integer PRIMARY KEY, MarketingKeyTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdWPReportRegions (RegionName varchar(100) PRIMARY KEY, CountryCodes varchar(500));
+CREATE TABLE IF NOT EXISTS tdWPLogStatBrowserTypes (BrowserTypeID integer PRIMARY KEY, UserAgentString varchar(500), UserAgentNotString varchar(500));
+-- Issue 26's orders 26f of March 2037: web-shop order (type 7) WS-26f1 from a shopping cart (2 P-26f1
+-- and 1 P-26f2), WS-26f2 without a cart (1 P-26f1), and completed order AU-26f3 from a cart; WS-26f1's P-26f2
+-- redeemed coupon number GS-26f1 of coupon 26600001.
+INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange) VALUES (7, 'Webshop-Bestellung', 'WS', 'SalesOrder')
+  ON CONFLICT (OrderType) DO NOTHING;
+INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, CustomerNumber, Matchcode, OrderDate, BookingDate, OrderSumGross, TaxSum,
+  CurrUnit, DivisionNr) VALUES (26600001, 'WS-26f1', 7, 9470, 'K-26f', 'Kunde 26f', '2037-03-05', '2037-03-05', 119, 19, 'EUR', 1),
+  (26600002, 'WS-26f2', 7, 9470, 'K-26f', 'Kunde 26f', '2037-03-06', '2037-03-06', 59.5, 9.5, 'EUR', 1),
+  (26600003, 'AU-26f3', 2, 9470, 'K-26f', 'Kunde 26f', '2037-03-06', '2037-03-06', 23.8, 3.8, 'EUR', 1) ON CONFLICT DO NOTHING;
+UPDATE tdSalesOrders SET OrderCompleted = -1 WHERE OrderID = 26600003;
+INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, ProductID, ProductNumber, Name1, Quantity, Unit, BaseUnit,
+  InternalTurnover, InternalRevenue, CouponNumberID) VALUES
+  (26600001, 26600001, 1, '1', 26600001, 'P-26f1', 'Gehäuse 26f', 2, 'Stk', 'Stk', 80, 30, 0),
+  (26600002, 26600001, 2, '2', 26600002, 'P-26f2', 'Schraube 26f', 1, 'Stk', 'Stk', 20, 5, 26600001),
+  (26600003, 26600002, 1, '1', 26600001, 'P-26f1', 'Gehäuse 26f', 1, 'Stk', 'Stk', 50, 10, 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPShoppingCarts (ShoppingCartID, OrderID) VALUES (26600001, 26600001), (26600003, 26600003) ON CONFLICT DO NOTHING;
+INSERT INTO tdCoupons (CouponID, CouponDesc) VALUES (26600001, 'Gutschein 26f') ON CONFLICT DO NOTHING;
+INSERT INTO tdCouponNumbers (NumberID, CouponID, CouponNumber, AddressID, CouponUsed) VALUES (26600001, 26600001, 'GS-26f1', 9470, -1),
+  (26600002, 26600001, 'GS-26f2', 9470, 0) ON CONFLICT DO NOTHING;
 INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, ReportName, ShowInMenu) VALUES (2600101, 'Auftragsliste 26', 210, 297, 'OrderList26', -1)
   ON CONFLICT DO NOTHING;
 INSERT INTO tdSmartReportAppCalls (ReportID, EntityName, ShowInContextMenu) SELECT 2600101, 'SalesOrders', -1
