@@ -302,7 +302,8 @@ CREATE TABLE tdDocuments (
   VersionText      text,
   VersionUser      varchar(50),
   PortalAdressID   integer,
-  PortalContactID  integer
+  PortalContactID  integer,
+  DocumentIDAdd    integer NOT NULL DEFAULT 0
 );
 
 CREATE TABLE tdDocumentBinary (
@@ -1393,13 +1394,16 @@ CREATE TABLE IF NOT EXISTS tdMailFolderErrorLog (LogID integer PRIMARY KEY, Fold
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdCMSSiteTypes (SiteTypeID integer PRIMARY KEY, SiteTypeDesc varchar(255), SiteTypeClassID integer NOT NULL DEFAULT 0,
   AssemblyName varchar(255), ClassName varchar(255));
-CREATE TABLE IF NOT EXISTS tdCMSSiteGroups (SiteGroupID integer PRIMARY KEY, SiteGroupDesc varchar(255), SiteGroupTree varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSSiteGroups (SiteGroupID integer PRIMARY KEY, SiteGroupDesc varchar(255), SiteGroupTree varchar(255),
+  ShowInMenu smallint NOT NULL DEFAULT 0, CheckRights smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCMSSites (SiteID integer PRIMARY KEY, SiteDesc varchar(255), MainSiteGroupID integer NOT NULL DEFAULT 0,
-  SiteTypeID integer NOT NULL DEFAULT 0, LayoutID integer NOT NULL DEFAULT 0, FormatID integer NOT NULL DEFAULT 0);
+  SiteTypeID integer NOT NULL DEFAULT 0, LayoutID integer NOT NULL DEFAULT 0, FormatID integer NOT NULL DEFAULT 0,
+  ShowInMenu smallint NOT NULL DEFAULT 0, CheckRights smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCMSContentTypeClasses (ContentTypeClassID integer PRIMARY KEY, AssemblyName varchar(255), ClassName varchar(255));
 CREATE TABLE IF NOT EXISTS tdCMSContentTypes (ContentTypeID integer PRIMARY KEY, ContentTypeName varchar(255), ContentTypeClassID integer);
 CREATE TABLE IF NOT EXISTS tdCMSContents (ContentID integer PRIMARY KEY, ContentName varchar(255), ContentTypeID integer);
-CREATE TABLE IF NOT EXISTS tdCMSSiteContents (SiteID integer, ContentID integer, Position integer NOT NULL DEFAULT 0, PRIMARY KEY (SiteID, ContentID));
+CREATE TABLE IF NOT EXISTS tdCMSSiteContents (SiteID integer, ContentID integer, Position integer NOT NULL DEFAULT 0, ContentTypeID integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (SiteID, ContentID));
 CREATE TABLE IF NOT EXISTS tdCMSFormats (FormatID integer PRIMARY KEY, FormatName varchar(255), Format varchar(4000), Font varchar(255),
   AlternativeID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCMSLayouts (LayoutID integer PRIMARY KEY, LayoutName varchar(255), SiteTypeID integer NOT NULL DEFAULT 0,
@@ -1414,7 +1418,8 @@ CREATE TABLE IF NOT EXISTS tdCMSLayouts (LayoutID integer PRIMARY KEY, LayoutNam
 CREATE TABLE IF NOT EXISTS tdCMSMemos (ContentID integer, ShowLanguage varchar(10), Memo text, FormatID integer NOT NULL DEFAULT 0, PRIMARY KEY (ContentID, ShowLanguage));
 CREATE TABLE IF NOT EXISTS tdCMSImageGroups (ImageGroupID integer PRIMARY KEY, ImageGroupName varchar(255), Height varchar(20), Width varchar(20));
 CREATE TABLE IF NOT EXISTS tdCMSImages (ContentID integer, ShowLanguage varchar(10), Image varchar(255), Tooltip varchar(255), Height varchar(20),
-  Width varchar(20), Align varchar(20), vSpace varchar(20), hSpace varchar(20), ImageGroupID integer NOT NULL DEFAULT 0, PRIMARY KEY (ContentID, ShowLanguage));
+  Width varchar(20), Align varchar(20), vSpace varchar(20), hSpace varchar(20), ImageGroupID integer NOT NULL DEFAULT 0, UseType integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (ContentID, ShowLanguage));
 CREATE TABLE IF NOT EXISTS tdCMSUserRights (ObjectType integer, ObjectID integer, PermissionGroup varchar(50), Rights integer NOT NULL DEFAULT 0,
   PRIMARY KEY (ObjectType, ObjectID, PermissionGroup));
 CREATE TABLE IF NOT EXISTS tdCMSTranslations (Original varchar(4000), Language varchar(10), Category varchar(255), Translation varchar(4000));
@@ -1649,7 +1654,7 @@ ALTER TABLE tdCMSSites ADD COLUMN IF NOT EXISTS Title varchar(255), ADD COLUMN I
   ADD COLUMN IF NOT EXISTS DirectCategoryName varchar(255);
 ALTER TABLE tdCMSSiteGroups ADD COLUMN IF NOT EXISTS Title varchar(255), ADD COLUMN IF NOT EXISTS SearchEngineKey varchar(255),
   ADD COLUMN IF NOT EXISTS DirectCategoryName varchar(255);
-CREATE TABLE IF NOT EXISTS tdCMSSiteGroupSites (SiteGroupID integer, SiteID integer, PRIMARY KEY (SiteGroupID, SiteID));
+CREATE TABLE IF NOT EXISTS tdCMSSiteGroupSites (SiteGroupID integer, SiteID integer, KeyOrder integer NOT NULL DEFAULT 0, PRIMARY KEY (SiteGroupID, SiteID));
 CREATE TABLE IF NOT EXISTS tdCMSSiteTypeBusinessSearch (SiteTypeID integer PRIMARY KEY, TargetStatusID integer NOT NULL DEFAULT 0,
   MaxCount integer NOT NULL DEFAULT 0, CategoryCount integer NOT NULL DEFAULT 0, SearchDefinitions text, Contents text, Pages text,
   TargetSiteID integer NOT NULL DEFAULT 0, TargetSiteGroupID integer NOT NULL DEFAULT 0, AllSites smallint NOT NULL DEFAULT 0,
@@ -1663,6 +1668,98 @@ INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID)
 INSERT INTO tdCMSSiteGroupSites (SiteGroupID, SiteID) VALUES (1, 1), (2, 2), (1, 3), (1, 4), (1, 5);
 INSERT INTO tdCMSSiteTypeBusinessSearch (SiteTypeID, TargetStatusID, Pages) VALUES
   (4, 900, '<Pages><Item><Search>-1</Search><RecordType>Sites</RecordType><OrderIndex>1</OrderIndex><SearchClause></SearchClause></Item></Pages>');
+-- 030/031 list, menu and tree contents: the list settings of a site type (tdCMSLists), a list's
+-- row, header and footer layouts (tdCMSListEntry; the extended list adds the global layout whose
+-- site type pages it), a list's sort heading (tdCMSListSort), a menu of site groups and sites
+-- (tdCMSMenu), a group menu and an image list of 031 (tdCMSGroupMenu, tdCMSImageList) and the
+-- address of a map link (tdCMSLinkRoutes). A list row whose layout names a user data view reads
+-- that view; "$Content:<content type>$" in a row is the content of that type placed on the site.
+CREATE TABLE IF NOT EXISTS tdCMSLists (SiteTypeID integer PRIMARY KEY, ShowRecords integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSListEntry (ContentID integer PRIMARY KEY, SiteLayoutID integer NOT NULL DEFAULT 0, FormatID integer NOT NULL DEFAULT 0,
+  DetailSite integer NOT NULL DEFAULT 0, DetailSiteGroup integer NOT NULL DEFAULT 0, DetailStatus integer NOT NULL DEFAULT 0,
+  AbsoluteGroup integer NOT NULL DEFAULT 0, HeaderLayoutID integer NOT NULL DEFAULT 0, FooterLayoutID integer NOT NULL DEFAULT 0,
+  HeaderFormatID integer NOT NULL DEFAULT 0, FooterFormatID integer NOT NULL DEFAULT 0, AlternateFormatID integer NOT NULL DEFAULT 0,
+  Horizontal smallint NOT NULL DEFAULT 0, DelimiterLayoutID integer NOT NULL DEFAULT 0, EmptyLayoutID integer NOT NULL DEFAULT 0,
+  EmptyFormatID integer NOT NULL DEFAULT 0, NoHeader smallint NOT NULL DEFAULT 0, ColumnCount integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSExtendedLists (ContentID integer PRIMARY KEY, SiteLayoutID integer NOT NULL DEFAULT 0, FormatID integer NOT NULL DEFAULT 0,
+  DetailSite integer NOT NULL DEFAULT 0, DetailSiteGroup integer NOT NULL DEFAULT 0, DetailStatus integer NOT NULL DEFAULT 0,
+  AbsoluteGroup integer NOT NULL DEFAULT 0, HeaderLayoutID integer NOT NULL DEFAULT 0, FooterLayoutID integer NOT NULL DEFAULT 0,
+  HeaderFormatID integer NOT NULL DEFAULT 0, FooterFormatID integer NOT NULL DEFAULT 0, AlternateFormatID integer NOT NULL DEFAULT 0,
+  Horizontal smallint NOT NULL DEFAULT 0, DelimiterLayoutID integer NOT NULL DEFAULT 0, EmptyLayoutID integer NOT NULL DEFAULT 0,
+  EmptyFormatID integer NOT NULL DEFAULT 0, NoHeader smallint NOT NULL DEFAULT 0, ColumnCount integer NOT NULL DEFAULT 0,
+  GlobalLayoutID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSListSort (ContentID integer PRIMARY KEY, LinkText varchar(255), SortColumnValue varchar(255), LayoutID integer NOT NULL DEFAULT 0,
+  SortedFormatID integer NOT NULL DEFAULT 0, UnsortedFormatID integer NOT NULL DEFAULT 0, ScriptInclude varchar(255), Script text);
+CREATE TABLE IF NOT EXISTS tdCMSMenu (ContentID integer PRIMARY KEY, GroupLayoutID integer NOT NULL DEFAULT 0, SiteLayoutID integer NOT NULL DEFAULT 0,
+  FormatID integer NOT NULL DEFAULT 0, ShowGroups smallint NOT NULL DEFAULT 0, ShowSites smallint NOT NULL DEFAULT 0, AbsoluteGroup integer NOT NULL DEFAULT 0,
+  Horizontal smallint NOT NULL DEFAULT 0, AbsoluteGroupStatus integer NOT NULL DEFAULT 0, TargetStatus integer NOT NULL DEFAULT 0,
+  BaseEntityTree varchar(100), TargetSiteID integer NOT NULL DEFAULT 0, TargetSiteGroupID integer NOT NULL DEFAULT 0, DelimiterLayoutID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSGroupMenu (ContentID integer PRIMARY KEY, EntityGroup varchar(100), TargetSiteID integer NOT NULL DEFAULT 0,
+  TargetSiteGroupID integer NOT NULL DEFAULT 0, LayoutID integer NOT NULL DEFAULT 0, FormatID integer NOT NULL DEFAULT 0, AddClause varchar(1000),
+  StatusID integer NOT NULL DEFAULT 0, BaseGroupID varchar(50), SeperatorLayoutID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSImageList (ContentID integer PRIMARY KEY, ListCols integer NOT NULL DEFAULT 0, ListRows integer NOT NULL DEFAULT 0,
+  PageStatusID integer NOT NULL DEFAULT 0, AttributeName varchar(100), ImageTag varchar(255), FormatID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSLinkRoutes (ContentID integer PRIMARY KEY, LinkType integer NOT NULL DEFAULT 0, Name varchar(255), Street varchar(255),
+  PostalCode varchar(20), City varchar(100), Country varchar(10));
+-- The site groups as the menus and trees read them (tsEntities: table, key, name, tree).
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS GroupTreeField varchar(100), ADD COLUMN IF NOT EXISTS DescriptionField varchar(100),
+  ADD COLUMN IF NOT EXISTS EntityID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DBIndexFieldType integer NOT NULL DEFAULT 0;
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, ExternalIndexField, DescriptionField, GroupTreeField)
+  VALUES ('CMSSiteGroups', 5200, 'tdCMSSiteGroups', 'SiteGroupID', 1, 'SiteGroupDesc', 'Title', 'SiteGroupTree') ON CONFLICT DO NOTHING;
+-- Issue 30's tries and tests (site type, sites, contents, layouts 30800-30899): site 30801 lists the
+-- products of catalog 3000 (status -7, user data view 30801) by name under a sort heading, 5 a page,
+-- each with a link to its detail (site 30004, product in status -8); site 30802 in group 30800 (tree
+-- 3080.; the first site of each of its subgroups too) holds the menu of its subgroups and sites, the tree of the groups and the group menu;
+-- site 30803 an extended list of the sites of group 30800, the images of attribute CMS30Bild and a map link.
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID) VALUES (30800, 'Liste', 30800);
+INSERT INTO tdCMSLists (SiteTypeID, ShowRecords) VALUES (30800, 5);
+INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES ('CMS30Products', 'Artikel', 'tdProducts', 'ProductID'),
+  ('CMS30CatalogProducts', 'Katalogartikel', 'tdProductCatalogProducts', 'ProductID');
+INSERT INTO tsDataViewReferences (DataViewName, ReferenceViewName, ReferenceSource, ReferenceTarget) VALUES ('CMS30Products', 'CMS30CatalogProducts', 'ProductID', 'ProductID');
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES ('CMS30Products', 'Name1', 'Name', 0, '*'),
+  ('CMS30Products', 'ProductID', 'Artikel', 1, '*'), ('CMS30CatalogProducts', 'CatalogID', 'Katalog', 1, '*');
+INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (30801, 'CMS30 Katalogartikel', 'tdProducts.Name1');
+INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (30801, 'CMS30Products'), (30801, 'CMS30CatalogProducts');
+INSERT INTO tsUserDataViewReferences (UserDataViewID, DataViewName, ReferenceViewName, JoinType) VALUES (30801, 'CMS30Products', 'CMS30CatalogProducts', 1);
+CREATE TABLE IF NOT EXISTS tdCMSDataViews (SiteTypeID integer, DataView integer NOT NULL DEFAULT 0);
+INSERT INTO tdCMSDataViews (SiteTypeID, DataView) VALUES (30800, 30801);
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (30801, 'Artikelliste', 30800, '<DIV>[Content:30801]</DIV>'),
+  (30803, 'Kopf', 30800, '<TR><TH>$Content:3014$</TH></TR>');
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design, DataViewID, DataViewFields, TargetField, TargetStatus, ReferenceField, ReferenceStatus, ReferenceDefault)
+  VALUES (30802, 'Artikelzeile', 30800, '<TR><TD>[CMS30Products_Name1]</TD><TD>$Content:3012$</TD></TR>', 30801, 'CMS30Products.Name1;CMS30Products.ProductID',
+  'CMS30Products.ProductID', -8, 'CMS30CatalogProducts.CatalogID', -7, '3000');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (30801, 'Artikelliste', 1, 30800, 30801);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30801, 'Artikel', 3013), (30802, 'Details', 3012), (30803, 'Name', 3014);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position, ContentTypeID) VALUES (30801, 30801, 1, 3013), (30801, 30802, 2, 3012), (30801, 30803, 3, 3014);
+INSERT INTO tdCMSListEntry (ContentID, SiteLayoutID, HeaderLayoutID) VALUES (30801, 30802, 30803);
+INSERT INTO tdCMSLinks (ContentID, LinkText, Param, TargetType, StatusValue, TargetSiteID, TargetSiteGroupID) VALUES (30802, 'Details', '-8', 'CMSStatus', '[CMSInfo:temp_Status_-8]', 30004, 1);
+INSERT INTO tdCMSListSort (ContentID, LinkText, SortColumnValue, LayoutID) VALUES (30803, 'Name', 'CMS30Products.Name1', 30802);
+INSERT INTO tdCMSImages (ContentID, ShowLanguage, Image, UseType) VALUES (30803, 'DE', 'auf.gif', 5);
+INSERT INTO tdCMSSiteGroups (SiteGroupID, SiteGroupDesc, SiteGroupTree, ShowInMenu, Title) VALUES (30800, 'Geschirr', '3080.', -1, 'Alles Geschirr'),
+  (30801, 'Tassen', '3080.0001.', -1, 'Tassen und Becher'), (30802, 'Teller', '3080.0002.', -1, 'Flache Teller'), (30803, 'Intern', '3080.0003.', 0, 'Intern'),
+  (30804, 'Becher', '3080.0001.0001.', -1, 'Becher');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID, ShowInMenu) VALUES (30802, 'Geschirr', 30800, 30800, 30804, -1),
+  (30803, 'Angebote', 30800, 30800, 30808, -1), (30804, 'Lager', 30800, 30800, 0, 0);
+INSERT INTO tdCMSSiteGroupSites (SiteGroupID, SiteID, KeyOrder) VALUES (30800, 30802, 1), (30800, 30803, 2), (30800, 30804, 3), (30801, 30802, 1),
+  (30802, 30802, 1), (30804, 30802, 1);
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (30804, 'Geschirr', 30800, '<DIV>[Content:30804]|[Content:30805]|[Content:30806]</DIV>'),
+  (30805, 'Rubrik', 30800, '<TR><TD>$SiteGroupDesc$</TD></TR>'), (30806, 'Seite', 30800, '<TR><TD>- $SiteDesc$</TD></TR>');
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30804, 'Menü', 3016), (30805, 'Baum', 3022), (30806, 'Rubriken', 3023);
+INSERT INTO tdCMSMenu (ContentID, GroupLayoutID, SiteLayoutID, ShowGroups, ShowSites) VALUES (30804, 30805, 30806, -1, -1);
+INSERT INTO tdCMSTreeview (ContentID, TreeSource, TreeType, TargetStatus) VALUES (30805, 'Groups', 'CMSSiteGroups', 30805);
+INSERT INTO tdCMSGroupMenu (ContentID, EntityGroup, LayoutID, StatusID, BaseGroupID) VALUES (30806, 'CMSSiteGroups', 30805, 30806, '30800');
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (30807, 'Seitenzeile', 30800, '<TR><TD>$SiteDesc$</TD></TR>'),
+  (30808, 'Angebote', 30800, '<DIV>[Content:30807]|[Content:30808]|[Content:30809]</DIV>');
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30807, 'Seiten', 3009), (30808, 'Bilder', 3024), (30809, 'Anfahrt', 3025);
+INSERT INTO tdCMSExtendedLists (ContentID, SiteLayoutID, GlobalLayoutID, AbsoluteGroup) VALUES (30807, 30807, 30807, 30800);
+CREATE TABLE IF NOT EXISTS tdAttributeValues (EntityID integer, RecordID integer, PRIMARY KEY (EntityID, RecordID));
+ALTER TABLE tdAttributeValues ADD COLUMN IF NOT EXISTS Attr_CMS30Bild integer;
+INSERT INTO tsDocumentTypes (DocumentTypeID, DocumentTypeDescIIS, DocumentExtension, ShowAsHTML) VALUES (30800, 'image/gif', 'gif', -1);
+INSERT INTO tdDocuments (DocumentID, DocumentPath, DocumentType, DocumentDesc, DocumentIDAdd) VALUES (30801, 'cms30\tasse.gif', 30800, 'Tasse', 0),
+  (30802, 'cms30\teller.gif', 30800, 'Teller', 30803), (30803, 'cms30\teller.pdf', 30800, 'Teller (Blatt)', 0);
+INSERT INTO tdAttributeValues (EntityID, RecordID, Attr_CMS30Bild) VALUES (6000, 30801, 2), (6000, 30802, 1);
+INSERT INTO tdCMSImageList (ContentID, ListCols, ListRows, PageStatusID, AttributeName) VALUES (30808, 1, 1, 30808, 'CMS30Bild');
+INSERT INTO tdCMSLinkRoutes (ContentID, LinkType, Name, Street, PostalCode, City, Country) VALUES (30809, 2, 'Lager Nord', 'Hafen Str 5', '20457', 'Hamburg', 'de');
 -- 025 dynamic form: site type 5 (class 19) names the add-in; site 6 is its page (layout 4); a
 -- submitted form goes into the configured table (here contact requests, name and e-mail mandatory).
 CREATE TABLE IF NOT EXISTS tdCMSSiteTypeDynamicForms (SiteTypeID integer PRIMARY KEY, PKStatusID integer NOT NULL DEFAULT 0, TableName varchar(100),
@@ -4126,7 +4223,6 @@ CREATE TABLE IF NOT EXISTS tdCMSChangeLog (EntityName varchar(100), RecordID int
 CREATE TABLE IF NOT EXISTS tdCMSSiteGroupContents (SiteGroupID integer, ContentID integer, PRIMARY KEY (SiteGroupID, ContentID));
 CREATE TABLE IF NOT EXISTS tdPrintFormsMemberContent (MemberID integer, Row integer, Col integer, Content text, ActionID integer NOT NULL DEFAULT 0,
   Align varchar(20), ActionText text, Params text, CustomFieldParams text);
-CREATE TABLE IF NOT EXISTS tdCMSDataViews (SiteTypeID integer, DataView integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCMSBusinessSearchDefinitions (DefinitionID integer PRIMARY KEY, UserDataViewID integer NOT NULL DEFAULT 0);
 ALTER TABLE tdCMSLayouts ADD COLUMN IF NOT EXISTS CacheLayout text;
 -- The full template import (Import): the design action groups it replaces, the transfer templates it

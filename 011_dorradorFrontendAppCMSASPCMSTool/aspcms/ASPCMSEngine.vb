@@ -116,11 +116,24 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
 
     ''' <summary>Data views of list layouts (049) and their fields written into a template.</summary>
     Public Class ASPCMSDataView
-        ''' <summary>Reads the user data view; the page of lPageSize rows is left to the caller.</summary>
+        ''' <summary>Reads the user data view with the options the list contents hand on: 0 the fields ("View.Field;..."),
+        ''' 1 and 2 the reference fields and their values (";"-lists; a field past the values is only read), 3 the sort,
+        ''' 8 and 9 the page and its size (a size above 0 reads that page), 12 a free clause.</summary>
         Public Function goDataView(ByVal oInfo As ASPCMSInfo, ByVal vntDataViewID As Object, ParamArray ByVal vntOptions() As Object) As dorrador.Sys.DataViews.DataView
             Dim oDataView As New dorrador.Sys.DataViews.DataView
             Dim lDataViewID As Integer = glCInt(vntDataViewID)
+            Dim sOption = Function(i As Integer) If(i < vntOptions.Length, gsCStr(vntOptions(i)), "")
             If Not oDataView.bInit(oInfo.oClientInfo, lDataViewID) Then Throw New wfAppException("Datensicht " & lDataViewID & " ist nicht bekannt.")
+            If sOption(0) <> "" Then oDataView.bAddDataFields(oInfo.oClientInfo, sOption(0))
+            Dim asValues() As String = sOption(2).Split(";"c)
+            Dim asFields() As String = sOption(1).Split(";"c)
+            For i As Integer = 0 To asFields.Length - 1
+                If asFields(i) = "" Then Continue For
+                If sOption(2) <> "" AndAlso i < asValues.Length Then oDataView.bAddAdditionalClauseField(oInfo.oClientInfo, asFields(i), asValues(i)) Else oDataView.bAddDataField(oInfo.oClientInfo, asFields(i))
+            Next
+            If sOption(3) <> "" Then oDataView.sOrderField = sOption(3)
+            If sOption(12) <> "" Then oDataView.bAddAdditionalClauseField(oInfo.oClientInfo, sOption(12))
+            If glCInt(sOption(9)) > 0 Then oDataView.lPage = glCInt(sOption(8)) : oDataView.lPageSize = glCInt(sOption(9))
             If Not oDataView.bReadData(oInfo.oClientInfo) Then Throw New wfAppException("Datensicht " & lDataViewID & " kann nicht gelesen werden.")
             Return oDataView
         End Function

@@ -51,6 +51,11 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
             Dim oAddIn As ICMSAddin
             Dim sHTML As String = ""
 
+            ' A link to a site group (site 0, as the menus build them) shows the group's first site.
+            If lSiteID = 0 Then
+                rs = DataMethods.grsGetDBRecordsetPQ(oInfo.oClientInfo, "SiteID", "tdCMSSiteGroupSites", "SiteGroupID=@ID", New QueryParams("ID", lGroupID), "", "KeyOrder,SiteID")
+                If Not rs.EOF Then lSiteID = rs("SiteID").lValue
+            End If
             rs = DataMethods.grsGetDBRecordsetPQ(oInfo.oClientInfo, "SiteTypeID,LayoutID,FormatID", "tdCMSSites", "SiteID=@ID", New QueryParams("ID", lSiteID))
             If rs.EOF Then Throw New wfAppException("Seite " & lSiteID & " ist nicht bekannt.")
             oInfo.lSiteID = lSiteID : oInfo.lCurrentSiteID = lSiteID
