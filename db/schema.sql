@@ -546,6 +546,9 @@ CREATE TABLE tsDataViewClauses (
   PRIMARY KEY (DataViewName, FieldName)
 );
 CREATE TABLE tsDataViewDeleteUnused (TableName varchar(100), FieldName varchar(100), PRIMARY KEY (TableName, FieldName));
+-- The fields that use a user data view: a view none of them names is unused (DataViewTools.bDeleteUnused, after a CMS import).
+INSERT INTO tsDataViewDeleteUnused (TableName, FieldName) VALUES ('tdCMSDataViews', 'DataView'), ('tdCMSLayouts', 'DataViewID'),
+  ('tdCMSBusinessSearchDefinitions', 'UserDataViewID');
 
 CREATE TABLE tsUserDataViews (
   UserDataViewID   integer PRIMARY KEY,
