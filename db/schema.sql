@@ -1763,6 +1763,26 @@ INSERT INTO tdDocuments (DocumentID, DocumentPath, DocumentType, DocumentDesc, D
 INSERT INTO tdAttributeValues (EntityID, RecordID, Attr_CMS30Bild) VALUES (6000, 30801, 2), (6000, 30802, 1);
 INSERT INTO tdCMSImageList (ContentID, ListCols, ListRows, PageStatusID, AttributeName) VALUES (30808, 1, 1, 30808, 'CMS30Bild');
 INSERT INTO tdCMSLinkRoutes (ContentID, LinkType, Name, Street, PostalCode, City, Country) VALUES (30809, 2, 'Lager Nord', 'Hafen Str 5', '20457', 'Hamburg', 'de');
+-- The search definitions of a business search (tdCMSSiteTypeBusinessSearch.SearchDefinitions): a user data view whose
+-- display fields are searched, its hits' category, the page a hit leads to and the status values it carries there.
+CREATE TABLE IF NOT EXISTS tdCMSBusinessSearchDefinitions (DefinitionID integer PRIMARY KEY, UserDataViewID integer NOT NULL DEFAULT 0,
+  CategoryID integer, DescriptionField1 varchar(255), DescriptionField2 varchar(255), SiteGroupID integer NOT NULL DEFAULT 0,
+  SiteID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCMSBusinessSearchCategories (CategoryID integer PRIMARY KEY, CategoryDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdCMSBusinessSearchDefinitionStatus (DefinitionID integer, StatusID integer, StatusValue varchar(255),
+  StatusField varchar(255), RelatedStatusID integer NOT NULL DEFAULT 0, PRIMARY KEY (DefinitionID, StatusID));
+-- Site 30810 (site type 30810) searches the products of the catalogs (definition 30801 over user data view 30801): a hit
+-- leads to the product's page 30004 with the product in status -8.
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID, AssemblyName, ClassName) VALUES
+  (30810, 'Artikelsuche', 29, 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInBusinessSearch', 'dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInBusinessSearch.BusinessSearch');
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (30810, 'Artikelsuche', 30810, '<DIV><INPUT NAME="DataView_AllFields"></DIV>');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (30810, 'Artikelsuche', 1, 30810, 30810);
+INSERT INTO tdCMSSiteTypeBusinessSearch (SiteTypeID, TargetStatusID, SearchDefinitions) VALUES
+  (30810, 30810, '<SearchDefinitions><Item><DefinitionID>30801</DefinitionID><OrderIndex>1</OrderIndex></Item></SearchDefinitions>');
+INSERT INTO tdCMSBusinessSearchCategories (CategoryID, CategoryDesc) VALUES (30801, 'Artikel');
+INSERT INTO tdCMSBusinessSearchDefinitions (DefinitionID, UserDataViewID, CategoryID, DescriptionField1, SiteGroupID, SiteID) VALUES
+  (30801, 30801, 30801, 'CMS30Products_Name1', 1, 30004);
+INSERT INTO tdCMSBusinessSearchDefinitionStatus (DefinitionID, StatusID, StatusField) VALUES (30801, -8, 'PK_CMS30Products');
 -- 025 dynamic form: site type 5 (class 19) names the add-in; site 6 is its page (layout 4); a
 -- submitted form goes into the configured table (here contact requests, name and e-mail mandatory).
 CREATE TABLE IF NOT EXISTS tdCMSSiteTypeDynamicForms (SiteTypeID integer PRIMARY KEY, PKStatusID integer NOT NULL DEFAULT 0, TableName varchar(100),
@@ -4226,7 +4246,6 @@ CREATE TABLE IF NOT EXISTS tdCMSChangeLog (EntityName varchar(100), RecordID int
 CREATE TABLE IF NOT EXISTS tdCMSSiteGroupContents (SiteGroupID integer, ContentID integer, PRIMARY KEY (SiteGroupID, ContentID));
 CREATE TABLE IF NOT EXISTS tdPrintFormsMemberContent (MemberID integer, Row integer, Col integer, Content text, ActionID integer NOT NULL DEFAULT 0,
   Align varchar(20), ActionText text, Params text, CustomFieldParams text);
-CREATE TABLE IF NOT EXISTS tdCMSBusinessSearchDefinitions (DefinitionID integer PRIMARY KEY, UserDataViewID integer NOT NULL DEFAULT 0);
 ALTER TABLE tdCMSLayouts ADD COLUMN IF NOT EXISTS CacheLayout text;
 -- The full template import (Import): the design action groups it replaces, the transfer templates it
 -- resets, the search-engine pages of each database (tdCMSDirectPage) and the request for the

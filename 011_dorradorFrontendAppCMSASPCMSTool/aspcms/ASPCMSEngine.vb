@@ -118,7 +118,7 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
     Public Class ASPCMSDataView
         ''' <summary>Reads the user data view with the options the list contents hand on: 0 the fields ("View.Field;..."),
         ''' 1 and 2 the reference fields and their values (";"-lists; a field past the values is only read), 3 the sort,
-        ''' 8 and 9 the page and its size (a size above 0 reads that page), 12 a free clause.</summary>
+        ''' 4 the search form's values, 8 and 9 the page and its size (a size above 0 reads that page), 12 a free clause.</summary>
         Public Function goDataView(ByVal oInfo As ASPCMSInfo, ByVal vntDataViewID As Object, ParamArray ByVal vntOptions() As Object) As dorrador.Sys.DataViews.DataView
             Dim oDataView As New dorrador.Sys.DataViews.DataView
             Dim lDataViewID As Integer = glCInt(vntDataViewID)
@@ -132,11 +132,32 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
                 If sOption(2) <> "" AndAlso i < asValues.Length Then oDataView.bAddAdditionalClauseField(oInfo.oClientInfo, asFields(i), asValues(i)) Else oDataView.bAddDataField(oInfo.oClientInfo, asFields(i))
             Next
             If sOption(3) <> "" Then oDataView.sOrderField = sOption(3)
+            If sOption(4).StartsWith("<") Then mAddSearchClauses(oInfo, oDataView, sOption(4))
             If sOption(12) <> "" Then oDataView.bAddAdditionalClauseField(oInfo.oClientInfo, sOption(12))
             If glCInt(sOption(9)) > 0 Then oDataView.lPage = glCInt(sOption(8)) : oDataView.lPageSize = glCInt(sOption(9))
             If Not oDataView.bReadData(oInfo.oClientInfo) Then Throw New wfAppException("Datensicht " & lDataViewID & " kann nicht gelesen werden.")
             Return oDataView
         End Function
+
+        ''' <summary>The search form's values (as the business search keeps them: <VALUES><DataView_AllFields>text</DataView_AllFields>...
+        ''' <Matchcase>..</Matchcase></VALUES>): each text of DataView_AllFields or DataView_StringFields is looked for in every text
+        ''' field of the view (contained, or equal with Matchcase), the fields joined by OR.</summary>
+        Private Sub mAddSearchClauses(ByVal oInfo As ASPCMSInfo, ByVal oDataView As dorrador.Sys.DataViews.DataView, ByVal sValues As String)
+            Dim oXML As New System.Xml.XmlDocument
+            oXML.LoadXml(sValues)
+            Dim oMatchcase As System.Xml.XmlNode = oXML.SelectSingleNode("//Matchcase")
+            Dim bMatchcase As Boolean = oMatchcase IsNot Nothing AndAlso gbCBool(oMatchcase.InnerText)
+            For Each oNode As System.Xml.XmlNode In oXML.SelectNodes("//DataView_AllFields|//DataView_StringFields")
+                If oNode.InnerText = "" Then Continue For
+                For Each oField As dorrador.Sys.DataViews.DataViewField In oDataView.DataViewFields
+                    If oField.lFieldType <> 0 Then Continue For
+                    Dim oClause As New dorrador.Sys.DataViews.AdditionalClauseField
+                    oClause.bInit(oInfo.oClientInfo, oField.sDataViewName & "." & oField.sFieldName, oNode.InnerText, If(bMatchcase, 0, 8))
+                    oClause.lConcatMode = 1
+                    oDataView.DataViewClauses.Add(oClause, "", -1, -1)
+                Next
+            Next
+        End Sub
 
         ''' <summary>Replaces [Field] by the value of that field in the current row of the data view.</summary>
         Public Function sReplaceContent(ByVal oInfo As ASPCMSInfo, ByVal sTemplate As String, ByVal oDataView As dorrador.Sys.DataViews.DataView, ByVal lSiteID As Integer, ByVal lGroupID As Integer, ParamArray ByVal vntOptions() As Object) As String
