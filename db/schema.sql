@@ -1704,6 +1704,9 @@ CREATE TABLE IF NOT EXISTS tdCMSImageList (ContentID integer PRIMARY KEY, ListCo
   PageStatusID integer NOT NULL DEFAULT 0, AttributeName varchar(100), ImageTag varchar(255), FormatID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCMSLinkRoutes (ContentID integer PRIMARY KEY, LinkType integer NOT NULL DEFAULT 0, Name varchar(255), Street varchar(255),
   PostalCode varchar(20), City varchar(100), Country varchar(10));
+-- The contents placed on a site group (a list row's "$Content:<type>$" not placed on its site is looked for in its groups).
+CREATE TABLE IF NOT EXISTS tdCMSSiteGroupContents (SiteGroupID integer, ContentID integer, ContentTypeID integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (SiteGroupID, ContentID));
 -- The site groups as the menus and trees read them (tsEntities: table, key, name, tree).
 ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS GroupTreeField varchar(100), ADD COLUMN IF NOT EXISTS DescriptionField varchar(100),
   ADD COLUMN IF NOT EXISTS EntityID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DBIndexFieldType integer NOT NULL DEFAULT 0;
@@ -1713,7 +1716,8 @@ INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndex
 -- products of catalog 3000 (status -7, user data view 30801) by name under a sort heading, 5 a page,
 -- each with a link to its detail (site 30004, product in status -8); site 30802 in group 30800 (tree
 -- 3080.; the first site of each of its subgroups too) holds the menu of its subgroups and sites, the tree of the groups and the group menu;
--- site 30803 an extended list of the sites of group 30800, the images of attribute CMS30Bild and a map link.
+-- site 30803 the products as an extended list (their links placed on group 30800), the images of attribute CMS30Bild,
+-- a map link and the list of the sites of its group.
 INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID) VALUES (30800, 'Liste', 30800);
 INSERT INTO tdCMSLists (SiteTypeID, ShowRecords) VALUES (30800, 5);
 INSERT INTO tsDataViewTables (DataViewName, DataViewDesc, TableName, PrimaryKeyName) VALUES ('CMS30Products', 'Artikel', 'tdProducts', 'ProductID'),
@@ -1752,9 +1756,12 @@ INSERT INTO tdCMSMenu (ContentID, GroupLayoutID, SiteLayoutID, ShowGroups, ShowS
 INSERT INTO tdCMSTreeview (ContentID, TreeSource, TreeType, TargetStatus) VALUES (30805, 'Groups', 'CMSSiteGroups', 30805);
 INSERT INTO tdCMSGroupMenu (ContentID, EntityGroup, LayoutID, StatusID, BaseGroupID) VALUES (30806, 'CMSSiteGroups', 30805, 30806, '30800');
 INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (30807, 'Seitenzeile', 30800, '<TR><TD>$SiteDesc$</TD></TR>'),
-  (30808, 'Angebote', 30800, '<DIV>[Content:30807]|[Content:30808]|[Content:30809]</DIV>');
+  (30808, 'Angebote', 30800, '<DIV>[Content:30807]|[Content:30808]|[Content:30809]|[Content:30810]</DIV>');
 INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30807, 'Seiten', 3009), (30808, 'Bilder', 3024), (30809, 'Anfahrt', 3025);
-INSERT INTO tdCMSExtendedLists (ContentID, SiteLayoutID, GlobalLayoutID, AbsoluteGroup) VALUES (30807, 30807, 30807, 30800);
+INSERT INTO tdCMSExtendedLists (ContentID, SiteLayoutID, GlobalLayoutID) VALUES (30807, 30802, 30802);
+INSERT INTO tdCMSSiteGroupContents (SiteGroupID, ContentID, ContentTypeID) VALUES (30800, 30802, 3012);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30810, 'Seitenliste', 3013);
+INSERT INTO tdCMSListEntry (ContentID, SiteLayoutID) VALUES (30810, 30807);
 CREATE TABLE IF NOT EXISTS tdAttributeValues (EntityID integer, RecordID integer, PRIMARY KEY (EntityID, RecordID));
 ALTER TABLE tdAttributeValues ADD COLUMN IF NOT EXISTS Attr_CMS30Bild integer;
 INSERT INTO tsDocumentTypes (DocumentTypeID, DocumentTypeDescIIS, DocumentExtension, ShowAsHTML) VALUES (30800, 'image/gif', 'gif', -1);
@@ -4243,7 +4250,6 @@ CREATE TABLE IF NOT EXISTS tsCMSTransfer (CMSTable varchar(100) PRIMARY KEY, Key
 CREATE TABLE IF NOT EXISTS tdCMSTransferMapping (TableName varchar(100), OrigID varchar(100), TransferID varchar(100), TemplateName varchar(100));
 CREATE TABLE IF NOT EXISTS tdCMSChangeLog (EntityName varchar(100), RecordID integer, HasChanged smallint NOT NULL DEFAULT 0,
   PRIMARY KEY (EntityName, RecordID));
-CREATE TABLE IF NOT EXISTS tdCMSSiteGroupContents (SiteGroupID integer, ContentID integer, PRIMARY KEY (SiteGroupID, ContentID));
 CREATE TABLE IF NOT EXISTS tdPrintFormsMemberContent (MemberID integer, Row integer, Col integer, Content text, ActionID integer NOT NULL DEFAULT 0,
   Align varchar(20), ActionText text, Params text, CustomFieldParams text);
 ALTER TABLE tdCMSLayouts ADD COLUMN IF NOT EXISTS CacheLayout text;

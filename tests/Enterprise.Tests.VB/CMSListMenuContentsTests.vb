@@ -4,8 +4,8 @@ Imports dorrador.FrontendApp.CMS.ASPCMS
 
 ' 030/031 list and menu contents by their class rows: site 30801 lists the products of catalog 3000
 ' (user data view 30801) under a sort heading, each row linking to the detail site 30004; site 30802
-' (group 30800, tree 3080.) holds a menu, a tree and a group menu of the site groups; site 30803 an
-' extended list of the group's sites, an image list and a map link.
+' (group 30800, tree 3080.) holds a menu, a tree and a group menu of the site groups; site 30803 the
+' products as an extended list, an image list, a map link and the list of its group's sites.
 Public Class CMSListMenuContentsTests
 
     Private Shared Function gsPage(ByVal lSiteID As Integer, ByVal lGroupID As Integer, Optional ByVal sQuery As String = "") As String
@@ -72,13 +72,16 @@ Public Class CMSListMenuContentsTests
     End Sub
 
     <Fact>
-    Public Sub SitesOfTheGroupImagesPageByPageAndAMapLink()
+    Public Sub ExtendedListImagesPageByPageMapLinkAndTheListOfTheGroupsSites()
         Dim asContents = gsPage(30803, 30800).Split("|"c)
-        Assert.Matches("^<FORM [^>]*><INPUT [^>]*><DIV><TABLE [^>]*><TR><TD><A [^>]*SiteID=30802&GroupID=0"" >Geschirr</A></TD></TR><TR><TD><A [^>]*SiteID=30803&GroupID=0"" >Angebote</A></TD></TR></TABLE>$", asContents(0))
+        ' The extended list's rows take the link content placed on the site's group.
+        Assert.Matches("<TR><TD>Tasse</TD><TD><A [^>]*SiteID=30004&GroupID=1&S_8=3000001""+ >Details</A></TD></TR><TR><TD>Teller</TD><TD><A [^>]*S_8=3000002""+ >Details</A></TD></TR></TABLE>$", asContents(0))
         ' One image a page, by the attribute's order; the first links to the document it names.
         Assert.Matches("<A  HREF=""[^""]*/cms30\\teller.pdf""+ Target=""_blank"" ><IMG SRC=""[^""]*/cms30\\teller.gif"".*S30808=1"" ><1></A>&nbsp;<A [^>]*S30808=2"" ><2></A>", asContents(1))
         Assert.DoesNotContain("tasse", asContents(1))
         Assert.Contains("/cms30\tasse.gif", gsPage(30803, 30800, "S30808=2").Split("|"c)(1))
         Assert.Contains("<a href=""http://link2.map24.com/?street0=Hafen%20Str%205&zip0=20457&city0=Hamburg&state0=&country0=de&name0=Lager%20Nord&", asContents(2))
+        ' Without a data view the list shows the group's sites that the menu shows.
+        Assert.Matches("^<TABLE [^>]*><TR><TD><A [^>]*SiteID=30802&GroupID=0"" >Geschirr</A></TD></TR><TR><TD><A [^>]*SiteID=30803&GroupID=0"" >Angebote</A></TD></TR></TABLE></DIV></FORM>$", asContents(3))
     End Sub
 End Class
