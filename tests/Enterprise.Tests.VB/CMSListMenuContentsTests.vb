@@ -69,6 +69,14 @@ Public Class CMSListMenuContentsTests
         Assert.DoesNotContain("Becher", sMenu)
         sMenu = gsPage(30802, 30800, "S30806=30801").Split("|"c)(2)
         Assert.Matches(">Tassen</A></TD></TR><TR><TD COLSPAN=""1"" ></TD><TD COLSPAN=""1"" ></TD><TD COLSPAN=""1"" ><A [^>]*S30806=30804"" >Becher</A></TD></TR><TR>.*>Teller</A>", sMenu)
+
+        Dim oClientInfo = CMSTests.goCMSInfo().oClientInfo
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSGroupMenu SET EntityGroup='CMS30Fehlt' WHERE ContentID=30806")
+        Try
+            Assert.Contains("Fehler bei Content GroupMenu:", Assert.ThrowsAny(Of Exception)(Function() gsPage(30802, 30800)).Message)
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSGroupMenu SET EntityGroup='CMSSiteGroups' WHERE ContentID=30806")
+        End Try
     End Sub
 
     <Fact>
