@@ -1736,8 +1736,16 @@ INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design, DataViewID, 
   VALUES (30802, 'Artikelzeile', 30800, '<TR><TD>[CMS30Products_Name1]</TD><TD>$Content:3012$</TD></TR>', 30801, 'CMS30Products.Name1;CMS30Products.ProductID',
   'CMS30Products.ProductID', -8, 'CMS30CatalogProducts.CatalogID', -7, '3000');
 INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (30801, 'Artikelliste', 1, 30800, 30801);
+-- Site 30805 shows the same list one product a page (site type 30801), with the page navigation of its site type.
+INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeDesc, SiteTypeClassID) VALUES (30801, 'Liste seitenweise', 30801);
+INSERT INTO tdCMSLists (SiteTypeID, ShowRecords) VALUES (30801, 1);
+INSERT INTO tdCMSLayouts (LayoutID, LayoutName, SiteTypeID, Design) VALUES (30809, 'Artikelseiten', 30801, '<DIV>[Content:30801]|[Content:30811]</DIV>');
+INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID, LayoutID) VALUES (30805, 'Artikelseiten', 1, 30801, 30809);
+INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30811, 'Seiten', 3027);
+INSERT INTO tdCMSPageNavigations (ContentID, LayoutID, MaxCount, FieldType) VALUES (30811, 30809, 5, 1);
 INSERT INTO tdCMSContents (ContentID, ContentName, ContentTypeID) VALUES (30801, 'Artikel', 3013), (30802, 'Details', 3012), (30803, 'Name', 3014);
-INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position, ContentTypeID) VALUES (30801, 30801, 1, 3013), (30801, 30802, 2, 3012), (30801, 30803, 3, 3014);
+INSERT INTO tdCMSSiteContents (SiteID, ContentID, Position, ContentTypeID) VALUES (30801, 30801, 1, 3013), (30801, 30802, 2, 3012), (30801, 30803, 3, 3014),
+  (30805, 30802, 1, 3012), (30805, 30803, 2, 3014);
 INSERT INTO tdCMSListEntry (ContentID, SiteLayoutID, HeaderLayoutID) VALUES (30801, 30802, 30803);
 INSERT INTO tdCMSLinks (ContentID, LinkText, Param, TargetType, StatusValue, TargetSiteID, TargetSiteGroupID) VALUES (30802, 'Details', '-8', 'CMSStatus', '[CMSInfo:temp_Status_-8]', 30004, 1);
 INSERT INTO tdCMSListSort (ContentID, LinkText, SortColumnValue, LayoutID) VALUES (30803, 'Name', 'CMS30Products.Name1', 30802);

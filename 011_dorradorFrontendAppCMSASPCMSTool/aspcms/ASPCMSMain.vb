@@ -24,6 +24,10 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
                     If sKey IsNot Nothing Then oInfo.colFormParameter.Add(New ASPCMSParameter(sKey, oInfo.oRequest.Form.GetValues(sKey)), sKey)
                 Next
             End If
+            ' The page a page navigation (031) posts for the lists of its site type (cboCurrentPage and the site type).
+            For Each oParameter As ASPCMSParameter In oInfo.colFormParameter
+                If oParameter.sKey.StartsWith("cboCurrentPage") AndAlso Integer.TryParse(oParameter.sKey.Substring(14), Nothing) Then oInfo.oCMSInfos.Prop("List_Page_" & oParameter.sKey.Substring(14)) = glCInt(oParameter.sFirstValue)
+            Next
             ' The status values a link carries (gsGetLink: S and the status number, "_" for "-").
             If oInfo.oRequest IsNot Nothing Then
                 For Each sKey As String In oInfo.oRequest.QueryString.AllKeys

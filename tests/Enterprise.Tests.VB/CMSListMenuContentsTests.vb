@@ -3,7 +3,8 @@ Imports dorrador.Sys.Data
 Imports dorrador.FrontendApp.CMS.ASPCMS
 
 ' 030/031 list and menu contents by their class rows: site 30801 lists the products of catalog 3000
-' (user data view 30801) under a sort heading, each row linking to the detail site 30004; site 30802
+' (user data view 30801) under a sort heading, each row linking to the detail site 30004 (site 30805 one
+' product a page); site 30802
 ' (group 30800, tree 3080.) holds a menu, a tree and a group menu of the site groups; site 30803 the
 ' products as an extended list, an image list, a map link and the list of its group's sites.
 Public Class CMSListMenuContentsTests
@@ -32,6 +33,21 @@ Public Class CMSListMenuContentsTests
         Finally
             DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSLayouts SET DataViewID=30801 WHERE LayoutID=30802")
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ListOfSite30805ShowsOneProductAPageAndItsNavigationPostsTheNextPage()
+        Dim asParts = gsPage(30805, 1).Split("|"c)
+        Assert.Contains("<TD>Tasse</TD>", asParts(0))
+        Assert.DoesNotContain("Teller", asParts(0))
+        Assert.Matches("<SELECT ID=""cboCurrentPage30801"" NAME=""cboCurrentPage30801"" onchange=""this.form.submit\(\);"" >\s*<OPTION  VALUE=""1"" SELECTED >1</OPTION>\s*<OPTION  VALUE=""2"">2</OPTION>", asParts(1))
+
+        Dim oInfo = CMSTests.goCMSInfo()
+        oInfo.colFormParameter.Add(New ASPCMSParameter("cboCurrentPage30801", {"2"}), "cboCurrentPage30801")
+        asParts = ASPCMSMain.gsGetPage(oInfo, 30805, 1).Split("|"c)
+        Assert.Contains("<TD>Teller</TD>", asParts(0))
+        Assert.DoesNotContain("Tasse", asParts(0))
+        Assert.Contains("<OPTION  VALUE=""2"" SELECTED >2</OPTION>", asParts(1))
     End Sub
 
     <Fact>
