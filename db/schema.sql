@@ -2077,7 +2077,6 @@ CREATE TABLE IF NOT EXISTS tdBankData (BankDataID integer PRIMARY KEY, CustomerI
 CREATE TABLE IF NOT EXISTS tdAttributes (AttributeName varchar(100) PRIMARY KEY, AttributeDesc varchar(255), AttributeType integer NOT NULL DEFAULT 0,
   FieldEntity integer NOT NULL DEFAULT 0, FieldEntityDescType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdAttributeTargets (AttributeName varchar(100), AttributeEntity integer);
-CREATE TABLE IF NOT EXISTS tdAttributeValues (EntityID integer, RecordID integer, PRIMARY KEY (EntityID, RecordID));
 -- 088 BusinessTasks.Base.Attributes: the list values of an attribute, its delete lock, the values
 -- of the older layout that the workplace start (UpdateAttributes, once: general property
 -- UpdateAttributes 2 marks it done) moves into tdAttributeValues; an attribute's delete
