@@ -2239,7 +2239,7 @@ CREATE TABLE IF NOT EXISTS tdWPElementProperties (ElementID integer, PropertyNam
 CREATE TABLE IF NOT EXISTS tdWPElementTexts (ElementID integer, TextName varchar(100), Language varchar(10) NOT NULL DEFAULT '', TextValue text,
   PRIMARY KEY (ElementID, TextName, Language));
 CREATE TABLE IF NOT EXISTS tdWPRecordPermissions (EntityID integer, RecordID integer, PermissionGroup varchar(100), PRIMARY KEY (EntityID, RecordID, PermissionGroup));
-CREATE TABLE IF NOT EXISTS tdWPDocumentAltTexts (DocumentID integer, Language varchar(10), AltText varchar(255), PRIMARY KEY (DocumentID, Language));
+CREATE TABLE IF NOT EXISTS tdWPDocumentAltTexts (DocumentID integer, LanguageID varchar(10), AltText varchar(255), PRIMARY KEY (DocumentID, LanguageID));
 ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS PermissionGroups varchar(255) NOT NULL DEFAULT '';
 ALTER TABLE tsDocumentTypes ADD COLUMN IF NOT EXISTS DocumentType varchar(50);
 ALTER TABLE tdDocuments ADD COLUMN IF NOT EXISTS ShowLanguage varchar(10);
@@ -2247,7 +2247,7 @@ INSERT INTO tsDocumentTypes (DocumentTypeID, DocumentTypeDescIIS, DocumentExtens
   (8002, 'text/uri-list', '', 'Link') ON CONFLICT DO NOTHING;
 INSERT INTO tdDocuments (DocumentID, DocumentPath, DocumentType, DocumentDesc, PrivateDocID) VALUES (8001, 'images\logo.png', 8001, 'Logo', 0),
   (8002, 'images\plan.png', 8001, 'Plan', 8002) ON CONFLICT DO NOTHING;
-INSERT INTO tdWPDocumentAltTexts (DocumentID, Language, AltText) VALUES (8001, 'DE', 'Firmenlogo') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPDocumentAltTexts (DocumentID, LanguageID, AltText) VALUES (8001, 'DE', 'Firmenlogo') ON CONFLICT DO NOTHING;
 INSERT INTO tdWPPortals (PortalID, PortalName, PortalLanguage) VALUES (1, 'shop', 'DE') ON CONFLICT DO NOTHING;
 INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (1, 1, 'Start') ON CONFLICT DO NOTHING;
 INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
@@ -5217,6 +5217,18 @@ INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUE
 INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (73, 'InfoTextOK', '', 'Gutschein hinzugefügt'),
   (73, 'ErrTextUsed', '', 'Gutschein schon verwendet') ON CONFLICT DO NOTHING;
 INSERT INTO tdCouponNumbers (NumberID, CouponID, CouponNumber) VALUES (96111, 9611, 'GS-96111') ON CONFLICT DO NOTHING;
+-- 084 elements over HTTP (issue 30): what the filter tree, shipment and image elements read: a catalog's title, the
+-- shipment conditions' exemption amounts by country and country group, hidden conditions, the countries combo.
+ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS CatalogTitle varchar(255);
+ALTER TABLE tdShipmentConditions ADD COLUMN IF NOT EXISTS UseForType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CalculationBase integer NOT NULL DEFAULT 0;
+ALTER TABLE tdShipmentCountries ADD COLUMN IF NOT EXISTS ExemptAmount numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ExemptPriceType smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS HideInPortal smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdShipmentCountryGroups (ShipmentCondName varchar(50), CountryGroupName varchar(50), ExemptAmount numeric(19,4) NOT NULL DEFAULT 0,
+  ExemptPriceType smallint NOT NULL DEFAULT 0, HideInPortal smallint NOT NULL DEFAULT 0, PRIMARY KEY (ShipmentCondName, CountryGroupName));
+INSERT INTO tsDataCombo (DataComboName, SourceQuery) VALUES ('WebshopCountries', 'SELECT CountryID, CountryDesc FROM tdCountries ORDER BY CountryDesc')
+  ON CONFLICT DO NOTHING;
+ALTER TABLE tdCoupons ADD COLUMN IF NOT EXISTS WebshopDesc varchar(255);
+ALTER TABLE tdWPShoppingCartPos ADD COLUMN IF NOT EXISTS PriceManual smallint NOT NULL DEFAULT 0;
 -- The delivery-address form: a data source's field names (for its mandatory-field message), the
 -- delivery addresses linked to an address (LinkType as the form's CreateDeliveryAddressType).
 CREATE TABLE IF NOT EXISTS tdWPDataSourceFields (DataSourceName varchar(100), FieldName varchar(100), FieldDesc varchar(255), PRIMARY KEY (DataSourceName, FieldName));

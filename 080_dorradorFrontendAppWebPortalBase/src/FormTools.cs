@@ -4,19 +4,29 @@ using dorrador.Sys.Tools;
 
 namespace dorrador.FrontendApp.WebPortal.Elements.Forms
 {
-    /// <summary>The values of a portal form: the fields the visitor posted.</summary>
+    /// <summary>
+    /// The values of a portal form: the fields the visitor posted, else the form's current values
+    /// (WebPortal/Form/CurrentDynValues) or record (WebPortal/Form/CurrentRecord) that the form element
+    /// put into the session before its fields draw.
+    /// </summary>
     public class FormTools
     {
         public static string gsGetFormDataValue(PortalInfo oPortalInfo, string sField)
         {
-            bool bSet = false;
-            return gsGetFormDataValue(oPortalInfo, sField, ref bSet);
+            bool bNoValue = false;
+            return gsGetFormDataValue(oPortalInfo, sField, ref bNoValue);
         }
 
-        public static string gsGetFormDataValue(PortalInfo oPortalInfo, string sField, ref bool bSet)
+        /// <summary>bNoValue: set when neither the form nor the current values or record hold the field.</summary>
+        public static string gsGetFormDataValue(PortalInfo oPortalInfo, string sField, ref bool bNoValue)
         {
             string sValue = oPortalInfo.oRequest.Form[sField];
-            bSet = sValue != null;
+            SessionCache oCache = oPortalInfo.oClientInfo.oSessionCache;
+            var oValues = oCache.gvntGetValue("WebPortal", "Form", "CurrentDynValues", null) as DynamicObject;
+            if (sValue == null && oValues != null && oValues.bPropExists(sField)) sValue = oValues.get_sProp(sField, "");
+            var rs = oCache.gvntGetValue("WebPortal", "Form", "CurrentRecord", null) as Recordset;
+            if (sValue == null && rs != null && !rs.EOF && rs.Fields.get_bItemExists(sField)) sValue = rs[sField].sValue;
+            bNoValue = sValue == null;
             return sValue ?? "";
         }
 

@@ -77,8 +77,8 @@ namespace dorrador.FrontendApp.WebPortal.Base
         public static string gsGetDocumentAltText(PortalInfo oPortalInfo, int lDocumentID, string sLanguage = "", bool forceAltText = false, string altReplacment = "")
         {
             var oParams = new QueryParams("DocumentID", lDocumentID);
-            oParams.AddParamString("Language", string.IsNullOrEmpty(sLanguage) ? oPortalInfo.sLanguage : sLanguage);
-            string sAlt = DataMethods.gsGetDBValuePQ(oPortalInfo.oClientInfo, "AltText", "tdWPDocumentAltTexts", "DocumentID=@DocumentID AND Language=@Language", oParams);
+            oParams.AddParamString("LanguageID", string.IsNullOrEmpty(sLanguage) ? oPortalInfo.sLanguage : sLanguage);
+            string sAlt = DataMethods.gsGetDBValuePQ(oPortalInfo.oClientInfo, "AltText", "tdWPDocumentAltTexts", "DocumentID=@DocumentID AND LanguageID=@LanguageID", oParams);
             if (sAlt == "" && forceAltText)
             {
                 sAlt = altReplacment;
@@ -137,13 +137,16 @@ namespace dorrador.FrontendApp.WebPortal.Base
 
     public class Links
     {
-        /// <summary>The address of a portal page: the portal page of the web start with its parameters.</summary>
-        public static string gsGetPageLink(PortalInfo oPortalInfo, int lPageID, int lElementID = 0, bool bSSL = false, string sAddURLParams = "",
-            int lProductID = 0, int lTextID = 0, int lCatalogID = 0)
+        /// <summary>
+        /// The address of a portal page: the portal page of the web start with its parameters; a link
+        /// with an element runs that element's command on the page (as its posted form does).
+        /// </summary>
+        public static string gsGetPageLink(PortalInfo oPortalInfo, int lPageID, int lProductID = 0, bool bSSL = false, string sAddURLParams = "",
+            int lElementID = 0, int lTextID = 0, int lCatalogID = 0)
         {
             string sLink = oPortalInfo.oClientInfo.sWebPageRoot + "/Portal.aspx?ClientID=" + oPortalInfo.oClientInfo.sClientID +
                 "&PortalID=" + oPortalInfo.lPortalID.ToString() + "&PageID=" + lPageID.ToString();
-            if (lElementID != 0) sLink += "&ElementID=" + lElementID.ToString();
+            if (lElementID != 0) sLink += "&txtWebPortalCmd=" + lElementID.ToString();
             if (lProductID != 0) sLink += "&ProductID=" + lProductID.ToString();
             if (lTextID != 0) sLink += "&TextID=" + lTextID.ToString();
             if (lCatalogID != 0) sLink += "&CurrentCatalogID=" + lCatalogID.ToString();

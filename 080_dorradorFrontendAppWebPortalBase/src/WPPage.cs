@@ -8,7 +8,7 @@ namespace dorrador.FrontendApp.WebPortal.Base
     /// A portal page (row of tdWPPages): makes its elements by the assembly and class of their
     /// type (tdWPElementTypes) and draws them in the order of ElementIndex, children inside their
     /// parents. Served by the web start as Portal.aspx?ClientID=..&amp;PortalID=..&amp;PageID=..;
-    /// a posted form first runs the command of the element that posted it.
+    /// a posted form (or a link with txtWebPortalCmd) first runs the command of the element that posted it.
     /// </summary>
     public class WPPage : System.Web.UI.Page
     {
@@ -87,7 +87,7 @@ namespace dorrador.FrontendApp.WebPortal.Base
 
         /// <summary>
         /// Runs the command of the element that posted the form (its ID in the field
-        /// txtWebPortalCmd) when it belongs to this page.
+        /// txtWebPortalCmd, of the form or the link) when it belongs to this page.
         /// </summary>
         public bool bExecuteCommand(int lElementID)
         {
@@ -146,9 +146,10 @@ namespace dorrador.FrontendApp.WebPortal.Base
                 Response.StatusCode = 404;
                 return;
             }
-            if (Request.HttpMethod == "POST")
+            int lCmdElementID = DataTypeFunctions.glCInt(Request.Form["txtWebPortalCmd"] ?? Request.QueryString["txtWebPortalCmd"]);
+            if (lCmdElementID != 0)
             {
-                bExecuteCommand(DataTypeFunctions.glCInt(Request.Form["txtWebPortalCmd"]));
+                bExecuteCommand(lCmdElementID);
                 if (oInfo.lTargetPage != 0 && string.IsNullOrEmpty(oInfo.sRedirectLink)) oInfo.sRedirectLink = Links.gsGetPageLink(oInfo, oInfo.lTargetPage);
                 if (!string.IsNullOrEmpty(oInfo.sRedirectLink))
                 {
