@@ -5229,6 +5229,14 @@ INSERT INTO tsDataCombo (DataComboName, SourceQuery) VALUES ('WebshopCountries',
   ON CONFLICT DO NOTHING;
 ALTER TABLE tdCoupons ADD COLUMN IF NOT EXISTS WebshopDesc varchar(255);
 ALTER TABLE tdWPShoppingCartPos ADD COLUMN IF NOT EXISTS PriceManual smallint NOT NULL DEFAULT 0;
+-- 084's DefaultVariantValue (its type 8426 on page 3038, element 30038) shows the price or text of a product's
+-- variant of its dimensions' default values.
+ALTER TABLE tdProductDimensions ADD COLUMN IF NOT EXISTS DefaultValueID integer;
+INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
+  (8426, 'DefaultVariantValue', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd', 'dorrador.FrontendApp.WebPortal.Elements.ShopAdd.DefaultVariantValue') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPages (PageID, PortalID, ParentPage, PageIndex, PageDesc) VALUES (3038, 1, 0, 30, 'DefaultVariantValue') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
+  (30038, 1, 3038, 0, 1, 'DefaultVariantValue', 8426) ON CONFLICT DO NOTHING;
 -- The delivery-address form: a data source's field names (for its mandatory-field message), the
 -- delivery addresses linked to an address (LinkType as the form's CreateDeliveryAddressType).
 CREATE TABLE IF NOT EXISTS tdWPDataSourceFields (DataSourceName varchar(100), FieldName varchar(100), FieldDesc varchar(255), PRIMARY KEY (DataSourceName, FieldName));
