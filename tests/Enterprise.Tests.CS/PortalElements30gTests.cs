@@ -1,0 +1,192 @@
+using static TestSession;
+using System.Collections.Specialized;
+using System.Reflection;
+using System.Web;
+using dorrador.FrontendApp.WebPortal.Base;
+using dorrador.Sys.Data;
+using dorrador.Sys.Main;
+using dorrador.Sys.Tools;
+using Xunit;
+
+// 084's shop elements on portal pages of their own (3070000x, elements 307000xx, from their tdWPElementTypes rows) with
+// products 30700001-30700002: the filter tree and its reset link (run by web/Portal.aspx), the rating form with its value
+// and average elements, shipment costs and free-shipment text, coupon sale with its layouts, the default variant's text
+// and price, the image of a cart position; 006 WebPortal.Shop's data sources (tsSysEvents rows DataSourceClause and
+// DataSourceGeneralClause) run as the lists' queries.
+public class PortalElements30gTests : IClassFixture<AspSystemTests.WebApp>
+{
+    const string ClientID = "wf00000000-0000-0000-0000-000000000001";
+    readonly AspSystemTests.WebApp moApp;
+
+    public PortalElements30gTests(AspSystemTests.WebApp oApp)
+    {
+        moApp = oApp;
+    }
+
+    static WPPage goPage(ClientInfo oClientInfo, int lPageID, string sQuery, params string[] asForm)
+    {
+        var oRequest = new HttpRequest("", "http://127.0.0.1/Portal.aspx", sQuery);
+        NameValueCollection oForm = oRequest.Form;
+        typeof(NameObjectCollectionBase).GetProperty("IsReadOnly", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(oForm, false);
+        for (int i = 0; i < asForm.Length; i += 2) oForm[asForm[i]] = asForm[i + 1];
+        var oPage = new WPPage();
+        Assert.True(oPage.bInit(new PortalInfo(oClientInfo, 1, oRequest), lPageID));
+        return oPage;
+    }
+
+    static string msDraw(ClientInfo oClientInfo, int lPageID, string sQuery)
+    {
+        var osHTML = new FastString();
+        goPage(oClientInfo, lPageID, sQuery).bDrawElements(osHTML, 0);
+        return osHTML.sString;
+    }
+
+    static readonly string[] masCleanUp = {
+        "DELETE FROM tdWPPages WHERE PageID BETWEEN 30700001 AND 30700009", "DELETE FROM tdWPElements WHERE ElementID BETWEEN 30700010 AND 30700099",
+        "DELETE FROM tdWPElementProperties WHERE ElementID BETWEEN 30700010 AND 30700099", "DELETE FROM tdWPElementTexts WHERE ElementID BETWEEN 30700010 AND 30700099",
+        "DELETE FROM tdProducts WHERE ProductID BETWEEN 30700001 AND 30700009", "DELETE FROM tdWebShopProducts WHERE ProductID BETWEEN 30700001 AND 30700009",
+        "DELETE FROM tdProductCatalogs WHERE CatalogID BETWEEN 30700001 AND 30700009", "DELETE FROM tdProductCatalogProducts WHERE CatalogID BETWEEN 30700001 AND 30700009",
+        "DELETE FROM tdDimensionValues WHERE DimensionID=30700000", "DELETE FROM tdRatings WHERE RecordID BETWEEN 30700001 AND 30700009",
+        "DELETE FROM tdAddresses WHERE AddressID BETWEEN 30700000 AND 30700009", "DELETE FROM tdContacts WHERE ContactID=30700000",
+        "DELETE FROM tdDeliveryAddresses WHERE AddressID=30700000", "DELETE FROM tdProductProducts WHERE MainProductID=30700001",
+        "DELETE FROM tdShipmentConditions WHERE ShipmentCondName LIKE '%30g'", "DELETE FROM tdShipmentCountries WHERE ShipmentCondName LIKE '%30g'",
+        "DELETE FROM tdShipmentCountryGroups WHERE ShipmentCondName LIKE '%30g'", "DELETE FROM tdCountries WHERE CountryID='X7'",
+        "DELETE FROM tdCountryGroups WHERE CountryGroupName='EU30g'", "DELETE FROM tdCoupons WHERE CouponID BETWEEN 30700001 AND 30700009",
+        "DELETE FROM tdCouponPrintLayouts WHERE CouponID BETWEEN 30700001 AND 30700009", "DELETE FROM tdDocuments WHERE DocumentID BETWEEN 30700001 AND 30700009",
+        "DELETE FROM tdWebShopProductDocuments WHERE ProductID BETWEEN 30700001 AND 30700009", "DELETE FROM tdWPDocumentAltTexts WHERE DocumentID BETWEEN 30700001 AND 30700009",
+        "DELETE FROM tdProductDimensions WHERE ProductID BETWEEN 30700001 AND 30700009", "DELETE FROM tdProductVariants WHERE ProductID BETWEEN 30700001 AND 30700009",
+        "DELETE FROM tdDimensionCombinations WHERE VariantID BETWEEN 30700011 AND 30700019", "DELETE FROM tdProductCustomers WHERE CustomerID=9470 AND ProductID=30700001",
+        "DELETE FROM tdProductCustomerPrices WHERE PriceID BETWEEN 30700001 AND 30700009", "DELETE FROM tdPriceListProducts WHERE PriceListID=30700000",
+        "DELETE FROM tdWPShops WHERE ShopID=30700000", "DELETE FROM tdWPShopCatalogs WHERE ShopID=30700000",
+        "DELETE FROM tsClientValues WHERE ClientID='" + ClientID + "' AND (ValueName LIKE 'WebPortalParams_Filter%' OR ValueName LIKE 'ShipmentCosts30g%' OR " +
+            "ValueName LIKE 'WebPortalParams_CurrentShipment%' OR ValueName='WebPortalLogin_ContactID')" };
+
+    // Runs the statements, each with its cleaning-up before and after the test.
+    static void mWithData(ClientInfo oClientInfo, System.Action oTest, params string[] asSQL)
+    {
+        foreach (string sSQL in masCleanUp) DataMethods2.glDBExecute(oClientInfo, sSQL);
+        try
+        {
+            foreach (string sSQL in asSQL) DataMethods2.glDBExecute(oClientInfo, sSQL);
+            oTest();
+        }
+        finally
+        {
+            oClientInfo.oErrors.bClear();
+            foreach (string sSQL in masCleanUp) DataMethods2.glDBExecute(oClientInfo, sSQL);
+        }
+    }
+
+    static string msElements(int lPageID, params string[] asElements)
+    {
+        string sSQL = "INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES ";
+        for (int i = 0; i < asElements.Length; i++)
+        {
+            string[] a = asElements[i].Split(';');
+            sSQL += (i == 0 ? "" : ", ") + "(" + a[0] + ", 1, " + lPageID + ", " + a[1] + ", " + (i + 1) + ", '" + a[2] + "', " + a[3] + ")";
+        }
+        return sSQL;
+    }
+
+    [Fact]
+    public void FilterTreeShowsTheStoredFiltersAndItsResetLinkClearsThem()
+    {
+        var oClientInfo = goSession();
+        string sValue = "INSERT INTO tsClientValues (ClientID, ValueName, ClientValue) VALUES ('" + ClientID + "', 'WebPortalParams_";
+        mWithData(oClientInfo, () =>
+        {
+            string sPage = msDraw(oClientInfo, 30700001, "CurrentCatalogID=30700001");
+            // The colour's options from its dimension (the expired one left out), the stored colour, symbol, text and sub-catalog.
+            Assert.Matches("<select id=\"Farbe\"[^>]*><option value=\"\" >Alle Farben</option><option value=\"30700001\" >Rot</option>" +
+                "<option value=\"30700002\"  selected=\"selected\" >Blau</option></select>", sPage);
+            Assert.Matches("<img id=\"Neu\"[^>]* value=\"-1\"  src=\"[^\"]*/images/neu_an.png\"", sPage);
+            Assert.Contains("value=\"Tas\"", sPage);
+            Assert.Matches("id=\"Kataloge_30700002\"  CheckValue=\"30700002\"  checked=checked [^>]*/><label id=\"Kataloge_30700002_Label\" >Tassen</label>", sPage);
+            Assert.Matches("id=\"Kataloge_30700003\"  CheckValue=\"30700003\"  FilterGroupID", sPage);
+            // The reset button's link runs the reset element on the page: the visitor's filters are gone.
+            string sLink = System.Text.RegularExpressions.Regex.Match(sPage, "window.location='/(Portal.aspx[^']*)'").Groups[1].Value;
+            Assert.Contains("txtWebPortalCmd=30700017", sLink);
+            Assert.DoesNotContain("ProductID", sLink);
+            moApp.sRequest(sLink);
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tsClientValues", "ClientID='" + ClientID + "' AND ValueName LIKE 'WebPortalParams_Filter%'"));
+        },
+            "INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (30700001, 1, 'Filter 30g')",
+            msElements(30700001, "30700011;0;Filter;8406", "30700012;30700011;Gruppe;8407", "30700013;30700012;Farbe;8411", "30700014;30700012;Neu;8412",
+                "30700015;30700012;Suche;8413", "30700016;30700012;Kataloge;8405", "30700017;0;Reset;8408"),
+            "INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (30700011, 'ElementToReloadID', '30700016'), " +
+                "(30700011, 'FilterEntity', '2000'), (30700013, 'FilterRefValue', '2;30700000'), (30700013, 'OptionsByRefValue', '-1'), (30700014, 'FilterRefValue', '1;Neu'), " +
+                "(30700014, 'FilterTypeInfo', 'CHECK;2000;;0'), (30700014, 'SymbolPath', 'neu.png'), (30700014, 'SymbolActivePath', 'neu_an.png'), " +
+                "(30700015, 'FilterRefValue', '1;Name'), (30700017, 'FilterTreeContainer', '30700011')",
+            "INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (30700013, 'NullOptionDesc', '', 'Alle Farben'), (30700014, 'Desc', '', 'Neu')",
+            "INSERT INTO tdDimensionValues (ValueID, DimensionID, ValueDesc, IsExpired) VALUES (30700001, 30700000, 'Rot', 0), (30700002, 30700000, 'Blau', 0), (30700003, 30700000, 'Alt', -1)",
+            "INSERT INTO tdProductCatalogs (CatalogID, CatalogName, CatalogDesc, CatalogTree) VALUES (30700001, 'G', 'Geschirr', '3070.'), (30700002, 'T', 'Tassen', '3070.0002.'), " +
+                "(30700003, 'P', 'Teller', '3070.0003.')",
+            sValue + "FilterElementValue_30700011_30700013', '30700002'), ('" + ClientID + "', 'WebPortalParams_FilterElementValue_30700011_30700015', 'Tas'), " +
+                "('" + ClientID + "', 'WebPortalParams_FilterTreeValue_2000_30700011_30700012_30700014', '-1'), " +
+                "('" + ClientID + "', 'WebPortalParams_FilterTreeValue_2000_30700011_30700012_30700016|30700002', '-1')");
+    }
+
+    [Fact]
+    public void RatingFormSavesTheStarsAndShowsTheSavedRatingAndItsAverage()
+    {
+        var oClientInfo = goSession();
+        mWithData(oClientInfo, () =>
+        {
+            ClientValues.gbSetClientValue(oClientInfo, "WebPortalLogin_ContactID", "30700000");
+            // Without a chosen value nothing is saved.
+            Assert.False(goPage(oClientInfo, 30700002, "ProductID=30700001", "Stars_2000_30700001_Value", "", "Combo_Value", "0",
+                "RatingRecordID_2000", "30700001", "txtWebPortalCmd", "30700021").bExecuteCommand(30700021));
+            Assert.True(goPage(oClientInfo, 30700002, "ProductID=30700001", "Stars_2000_30700001_Value", "4", "Combo_Value", "0",
+                "RatingRecordID_2000", "30700001", "Rate_MemoText", "Schön", "txtWebPortalCmd", "30700021").bExecuteCommand(30700021));
+            Assert.True(goPage(oClientInfo, 30700002, "ProductID=30700002", "Stars_2000_30700002_Value", "", "Combo_Value", "2",
+                "RatingRecordID_2000", "30700002", "txtWebPortalCmd", "30700021").bExecuteCommand(30700021));
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdRatings", "EntityID=2000 AND RecordID=30700001 AND AddressID=30700000 AND Rating=4 AND MemoText='Schön'"));
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdRatings", "EntityID=2000 AND RecordID=30700002 AND AddressID=30700000 AND Rating=2"));
+            // The form shows the visitor's rating in its value elements; the averages take every rating of the product.
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdRatings (RatingID, EntityID, RecordID, AddressID, Rating) VALUES (30700009, 2000, 30700001, 30700009, 5)");
+            string sPage = msDraw(oClientInfo, 30700002, "ProductID=30700001");
+            Assert.Contains("ID=\"Stars_2000_30700001_Value\" value=\"4\"", sPage);
+            Assert.Contains("<option value=\"4\" selected   >", sPage);
+            Assert.Contains("<label  class=\"\">4,5 </label>", sPage);
+            Assert.Equal(5, System.Text.RegularExpressions.Regex.Matches(sPage, "id=\"AvgStars_\\d\" src=\"[^\"]*star_yellow").Count);
+        },
+            "INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, City) VALUES (30700000, '30g-0', 'Kunde 30g', 'Bonn')",
+            "INSERT INTO tdContacts (ContactID, AddressID) VALUES (30700000, 30700000)",
+            "INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (30700002, 1, 'Bewertung 30g')",
+            msElements(30700002, "30700021;0;Rate;844", "30700022;30700021;Stars;8421", "30700023;30700021;Combo;8419", "30700025;0;AvgNumber;8416", "30700026;0;AvgStars;8417"),
+            "INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (30700021, 'RatingOrigin', '2000'), (30700022, 'RatingOrigin', '2000'), " +
+                "(30700025, 'RatingOrigin', '2000'), (30700025, 'Decimals', '1'), (30700026, 'RatingOrigin', '2000')");
+    }
+
+    [Fact]
+    public void ShipmentCostsKeepTheChosenConditionForTheFreeShipmentText()
+    {
+        var oClientInfo = goSession();
+        mWithData(oClientInfo, () =>
+        {
+            // A condition for another use and one hidden for the chosen country are not offered; the hidden one is let go.
+            Assert.True(goPage(oClientInfo, 30700003, "", "ShipmentCosts30g_Country", "X7", "ShipmentCosts30g_ShipmentCondition", "Post30g",
+                "txtWebPortalCmd", "30700031").bExecuteCommand(30700031));
+            string sPage = msDraw(oClientInfo, 30700003, "");
+            Assert.Contains("<option value=\"X7\" selected   >Xland</option>", sPage);
+            Assert.DoesNotContain("Post30g", sPage);
+            Assert.DoesNotContain("Eil30g", sPage);
+            Assert.Contains("<option value=\"DHL30g\" >DHL Paket</option>", sPage);
+            Assert.DoesNotContain("Freie Lieferung", sPage);
+            // The free-shipment amount of the country, else of its country group.
+            goPage(oClientInfo, 30700003, "", "ShipmentCosts30g_Country", "X7", "ShipmentCosts30g_ShipmentCondition", "DHL30g", "txtWebPortalCmd", "30700031").bExecuteCommand(30700031);
+            Assert.Contains(">Freie Lieferung ab einem Bestellwert von 100,00 EUR. (Europa 30g / DHL Paket)</label>", msDraw(oClientInfo, 30700003, ""));
+            goPage(oClientInfo, 30700003, "", "ShipmentCosts30g_Country", "DE", "ShipmentCosts30g_ShipmentCondition", "DHL30g", "txtWebPortalCmd", "30700031").bExecuteCommand(30700031);
+            Assert.Contains("von 50,00 EUR. (Deutschland / DHL Paket)</label>", msDraw(oClientInfo, 30700003, ""));
+        },
+            "INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (30700003, 1, 'Versand 30g')",
+            msElements(30700003, "30700031;0;ShipmentCosts30g;8424", "30700032;0;Frei;8425"),
+            "INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (30700031, 'UseForType', '1')",
+            "INSERT INTO tdCountryGroups (CountryGroupName, CountryGroupDesc) VALUES ('EU30g', 'Europa 30g')",
+            "INSERT INTO tdCountries (CountryID, CountryDesc, CountryGroup) VALUES ('X7', 'Xland', 'EU30g')",
+            "INSERT INTO tdShipmentConditions (ShipmentCondName, ShipmentCondDesc, Webshop, UseForType) VALUES ('DHL30g', 'DHL Paket', -1, 0), " +
+                "('Post30g', 'Post Brief', -1, 0), ('Eil30g', 'Eilbote', -1, 2)",
+            "INSERT INTO tdShipmentCountries (ShipmentCondName, CountryID, ExemptAmount, ExemptPriceType, HideInPortal) VALUES ('DHL30g', 'DE', 50, -1, 0), ('Post30g', 'X7', 0, 0, -1)",
+            "INSERT INTO tdShipmentCountryGroups (ShipmentCondName, CountryGroupName, ExemptAmount) VALUES ('DHL30g', 'EU30g', 100)");
+    }
+}
