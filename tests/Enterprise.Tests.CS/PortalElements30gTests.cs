@@ -57,7 +57,7 @@ public class PortalElements30gTests : IClassFixture<AspSystemTests.WebApp>
         "DELETE FROM tdProductDimensions WHERE ProductID BETWEEN 30700001 AND 30700009", "DELETE FROM tdProductVariants WHERE ProductID BETWEEN 30700001 AND 30700009",
         "DELETE FROM tdDimensionCombinations WHERE VariantID BETWEEN 30700011 AND 30700019", "DELETE FROM tdProductCustomers WHERE CustomerID=9470 AND ProductID=30700001",
         "DELETE FROM tdProductCustomerPrices WHERE PriceID BETWEEN 30700001 AND 30700009", "DELETE FROM tdPriceListProducts WHERE PriceListID=30700000",
-        "DELETE FROM tdWPShops WHERE ShopID=30700000", "DELETE FROM tdWPShopCatalogs WHERE ShopID=30700000",
+        "DELETE FROM tdWPShops WHERE ShopID=30700000", "DELETE FROM tdWPShoppingCartPos WHERE PosID BETWEEN 30700001 AND 30700002", "DELETE FROM tdWPShopCatalogs WHERE ShopID=30700000",
         "DELETE FROM tsClientValues WHERE ClientID='" + ClientID + "' AND (ValueName LIKE 'WebPortalParams_Filter%' OR ValueName LIKE 'ShipmentCosts30g%' OR " +
             "ValueName LIKE 'WebPortalParams_CurrentShipment%' OR ValueName='WebPortalLogin_ContactID')" };
 
@@ -188,5 +188,98 @@ public class PortalElements30gTests : IClassFixture<AspSystemTests.WebApp>
                 "('Post30g', 'Post Brief', -1, 0), ('Eil30g', 'Eilbote', -1, 2)",
             "INSERT INTO tdShipmentCountries (ShipmentCondName, CountryID, ExemptAmount, ExemptPriceType, HideInPortal) VALUES ('DHL30g', 'DE', 50, -1, 0), ('Post30g', 'X7', 0, 0, -1)",
             "INSERT INTO tdShipmentCountryGroups (ShipmentCondName, CountryGroupName, ExemptAmount) VALUES ('DHL30g', 'EU30g', 100)");
+    }
+
+    [Fact]
+    public void SaleCouponsFormPutsTheCouponWithItsChosenLayoutIntoTheCart()
+    {
+        var oClientInfo = goSession();
+        string sCart = "ShoppingCartID IN (SELECT ShoppingCartID FROM tdWPShoppingCartPos WHERE ProductID BETWEEN 30700001 AND 30700009)";
+        mWithData(oClientInfo, () =>
+        {
+            string sPage = msDraw(oClientInfo, 30700004, "CouponID=30700001");
+            // The layouts' previews, the default one large and chosen in the form.
+            Assert.Matches("<img src=\"[^\"]*/documents/30700002/30700002.png\"  id=\"Layout_MainImg\"", sPage);
+            Assert.Contains("layoutID=\"30700001\"  id=\"Layout_SubImg_30700001\"", sPage);
+            Assert.Contains("value=\"30700002\" name=\"CouponLayoutID\"", sPage);
+            // The form posts to a link that runs the element (web/Portal.aspx), the visitor's layout and text kept.
+            string sAction = System.Text.RegularExpressions.Regex.Match(sPage, "action=\"/(Portal.aspx[^\"]*)\"").Groups[1].Value;
+            Assert.Contains("txtWebPortalCmd=30700041", sAction);
+            moApp.sRequest(sAction, "CouponLayoutID=30700001&CouponText=Alles+Gute&CouponValue=99", null, "application/x-www-form-urlencoded");
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdWPShoppingCartPos", "ProductID=30700001 AND Name1='Geschenkgutschein 25' AND Price=25 AND PriceManual=-1 " +
+                "AND SaleCouponID=30700001 AND SaleCouponLayoutID=30700001 AND SaleCouponValue=25 AND SaleCouponText='Alles Gute'"));
+            // A coupon of the visitor's value takes the value posted, a negative one not at all.
+            string sAction2 = sAction.Replace("CouponID=30700001", "CouponID=30700002");
+            moApp.sRequest(sAction2, "CouponLayoutID=0&CouponText=&CouponValue=-5", null, "application/x-www-form-urlencoded");
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdWPShoppingCartPos", "ProductID=30700002"));
+            moApp.sRequest(sAction2, "CouponLayoutID=0&CouponText=&CouponValue=40", null, "application/x-www-form-urlencoded");
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdWPShoppingCartPos", "ProductID=30700002 AND Price=40 AND SaleCouponValue=40"));
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCarts WHERE " + sCart);
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCartPos WHERE " + sCart);
+        },
+            "DELETE FROM tdWPShoppingCarts WHERE " + sCart, "DELETE FROM tdWPShoppingCartPos WHERE " + sCart,
+            "INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (30700004, 1, 'Gutscheine 30g')",
+            msElements(30700004, "30700041;0;SaleCoupons;8422", "30700042;30700041;Layout;8423"),
+            "INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (30700042, 'CouponSaleFormElement', '30700041')",
+            "INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, Name1, SalesUnit) VALUES (30700001, 'GS-30g1', 'GUTSCHEIN 30G', 'Gutschein 30g', 'Stk'), " +
+                "(30700002, 'GS-30g2', 'WUNSCHGUTSCHEIN 30G', 'Wunschgutschein 30g', 'Stk')",
+            "INSERT INTO tdCoupons (CouponID, ProductID, CouponValue, CouponValueFromSalesPos, CouponDesc, WebshopDesc) VALUES " +
+                "(30700001, 30700001, 25, 0, 'Gutschein 25', 'Geschenkgutschein 25'), (30700002, 30700002, 0, -1, 'Wunschgutschein', NULL)",
+            "INSERT INTO tdDocuments (DocumentID, DocumentPath, DocumentType, DocumentDesc, PrivateDocID) VALUES (30700001, 'images\\gs_rot.png', 8001, 'Rot', 0), " +
+                "(30700002, 'images\\gs_blau.png', 8001, 'Blau', 0)",
+            "INSERT INTO tdCouponPrintLayouts (CouponID, LayoutID, IsDefault, PreviewDocumentID) VALUES (30700001, 30700001, 0, 30700001), (30700001, 30700002, -1, 30700002)");
+    }
+
+    [Fact]
+    public void DefaultVariantValueShowsTheTextAndPriceOfTheDefaultValuesVariant()
+    {
+        var oClientInfo = goSession();
+        mWithData(oClientInfo, () =>
+        {
+            Assert.Equal("<label id=\"Text\">Tasse blau</label>\n<label id=\"Price\">7,50 EUR</label>\n", msDraw(oClientInfo, 30700005, "ProductID=30700001"));
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdProductDimensions SET DefaultValueID=30700001 WHERE ProductID=30700001");
+            Assert.Equal("<label id=\"Text\">Tasse rot</label>\n<label id=\"Price\">6,00 EUR</label>\n", msDraw(oClientInfo, 30700005, "ProductID=30700001"));
+            // A product whose dimension has no default value has no default variant.
+            Assert.Equal("<label id=\"Text\">ohne Variante</label>\n", msDraw(oClientInfo, 30700005, "ProductID=30700002"));
+        },
+            "INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (30700005, 1, 'Variante 30g')",
+            msElements(30700005, "30700051;0;Text;8426", "30700052;0;Price;8426"),
+            "INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (30700051, 'ValueType', '2'), (30700052, 'ValueType', '1'), " +
+                "(30700052, 'DontShowIfEmpty', '-1')",
+            "INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (30700051, 'EmptyText', '', 'ohne Variante'), (30700052, 'AfterText', '', ' EUR')",
+            "INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, Name1, SalesUnit, BaseUnit) VALUES (30700001, 'P-30g1', 'TASSE 30G', 'Tasse 30g', 'Stk', 'Stk'), " +
+                "(30700002, 'P-30g2', 'TELLER 30G', 'Teller 30g', 'Stk', 'Stk')",
+            "INSERT INTO tdProductDimensions (ProductID, DimensionID, DefaultValueID) VALUES (30700001, 30700000, 30700002), (30700002, 30700000, NULL)",
+            "INSERT INTO tdProductVariants (VariantID, ProductID, VariantDesc, MainVariantID) VALUES (30700011, 30700001, 'Tasse blau', 30700011), " +
+                "(30700012, 30700001, 'Tasse rot', 30700012), (30700013, 30700002, 'Teller rot', 30700013)",
+            "INSERT INTO tdDimensionCombinations (VariantID, DimensionID, DimensionValueID) VALUES (30700011, 30700000, 30700002), (30700012, 30700000, 30700001), " +
+                "(30700013, 30700000, 30700001)",
+            "INSERT INTO tdProductCustomers (CustomerID, ProductID, PriceDecimals, CurrUnit) VALUES (9470, 30700001, 2, 'EUR')",
+            "INSERT INTO tdProductCustomerPrices (PriceID, CustomerID, ProductID, VariantID, Quantity, Price) VALUES (30700001, 9470, 30700001, 30700011, 1, 7.5), " +
+                "(30700002, 9470, 30700001, 30700012, 1, 6)");
+    }
+
+    [Fact]
+    public void ImageShoppingCartPosShowsTheShopImageOfThePositionsProduct()
+    {
+        var oClientInfo = goSession();
+        mWithData(oClientInfo, () =>
+        {
+            Assert.Equal("<img id=\"Bild\"  alt=\"Tasse von oben\"  title=\"Tasse\"  width=\"80\" src=\"http://127.0.0.1/webportal/shop/documents/30700001/30700001.png\"  /> ",
+                msDraw(oClientInfo, 30700006, "ShoppingCartPosID=30700001"));
+            // Without an alternative text the product's name, forced by the element.
+            Assert.Contains("alt=\"Teller 30g\"  title=\"Teller\"", msDraw(oClientInfo, 30700006, "ShoppingCartPosID=30700002"));
+            Assert.Equal("", msDraw(oClientInfo, 30700006, "ShoppingCartPosID=30700009"));
+        },
+            "DELETE FROM tdWPShoppingCartPos WHERE PosID BETWEEN 30700001 AND 30700002",
+            "INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (30700006, 1, 'Bild 30g')",
+            msElements(30700006, "30700061;0;Bild;8414"),
+            "INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (30700061, 'ForceAltText', '-1'), (30700061, 'Width', '80')",
+            "INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, Name1) VALUES (30700001, 'P-30g1', 'TASSE 30G', 'Tasse 30g'), (30700002, 'P-30g2', 'TELLER 30G', 'Teller 30g')",
+            "INSERT INTO tdWPShoppingCartPos (PosID, ShoppingCartID, ProductID, Quantity) VALUES (30700001, 30700000, 30700001, 1), (30700002, 30700000, 30700002, 1)",
+            "INSERT INTO tdDocuments (DocumentID, DocumentPath, DocumentType, DocumentDesc, PrivateDocID) VALUES (30700001, 'images\\tasse.png', 8001, 'Tasse', 0), " +
+                "(30700002, 'images\\teller.png', 8001, 'Teller', 0), (30700003, 'images\\teller2.png', 8001, 'Teller 2', 0)",
+            "INSERT INTO tdWebShopProductDocuments (ProductID, DocumentID, Master, PosID) VALUES (30700001, 30700001, -1, 1), (30700002, 30700003, 0, 1), (30700002, 30700002, -1, 2)",
+            "INSERT INTO tdWPDocumentAltTexts (DocumentID, LanguageID, AltText) VALUES (30700001, 'DE', 'Tasse von oben')");
     }
 }
