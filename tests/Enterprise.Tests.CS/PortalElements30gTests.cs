@@ -57,7 +57,7 @@ public class PortalElements30gTests : IClassFixture<AspSystemTests.WebApp>
         "DELETE FROM tdProductDimensions WHERE ProductID BETWEEN 30700001 AND 30700009", "DELETE FROM tdProductVariants WHERE ProductID BETWEEN 30700001 AND 30700009",
         "DELETE FROM tdDimensionCombinations WHERE VariantID BETWEEN 30700011 AND 30700019", "DELETE FROM tdProductCustomers WHERE CustomerID=9470 AND ProductID=30700001",
         "DELETE FROM tdProductCustomerPrices WHERE PriceID BETWEEN 30700001 AND 30700009", "DELETE FROM tdPriceListProducts WHERE PriceListID=30700000",
-        "DELETE FROM tdWPShops WHERE ShopID=30700000", "DELETE FROM tdWPShoppingCartPos WHERE PosID BETWEEN 30700001 AND 30700002", "DELETE FROM tdWPShopCatalogs WHERE ShopID=30700000",
+        "DELETE FROM tdWPShops WHERE ShopID=30700000", "UPDATE tdWPPortals SET UseApprovals=0 WHERE PortalID=1", "DELETE FROM tdWPShoppingCartPos WHERE PosID BETWEEN 30700001 AND 30700002", "DELETE FROM tdWPShopCatalogs WHERE ShopID=30700000",
         "DELETE FROM tsClientValues WHERE ClientID='" + ClientID + "' AND (ValueName LIKE 'WebPortalParams_Filter%' OR ValueName LIKE 'ShipmentCosts30g%' OR " +
             "ValueName LIKE 'WebPortalParams_CurrentShipment%' OR ValueName='WebPortalLogin_ContactID')" };
 
@@ -281,5 +281,61 @@ public class PortalElements30gTests : IClassFixture<AspSystemTests.WebApp>
                 "(30700002, 'images\\teller.png', 8001, 'Teller', 0), (30700003, 'images\\teller2.png', 8001, 'Teller 2', 0)",
             "INSERT INTO tdWebShopProductDocuments (ProductID, DocumentID, Master, PosID) VALUES (30700001, 30700001, -1, 1), (30700002, 30700003, 0, 1), (30700002, 30700002, -1, 2)",
             "INSERT INTO tdWPDocumentAltTexts (DocumentID, LanguageID, AltText) VALUES (30700001, 'DE', 'Tasse von oben')");
+    }
+
+    // The keys (";" after each) of the list a data source gives: its handler's clause (Clause, else ItemClause) on the list's table.
+    static string msList(ClientInfo oClientInfo, string sQuery, string sEvent, string sDataSource, string sTable, string sKey)
+    {
+        var oDO = new DynamicObject();
+        oDO.set_Prop("PortalInfo", new PortalInfo(oClientInfo, 1, new HttpRequest("", "http://127.0.0.1/Portal.aspx", sQuery)));
+        Assert.True(SysEvents.gbRaiseBeforeEventObject(oClientInfo, "WebPortal", sEvent, sDataSource, oDO));
+        string sClause = oDO.get_sProp("Clause", oDO.get_sProp("ItemClause", ""));
+        var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, sKey, sTable, sClause.gsClauseAnd(sKey + " BETWEEN 30700000 AND 30700009"), "", sKey);
+        string sList = "";
+        for (; !frs.EOF; frs.MoveNext()) sList += frs[0].sValue + ";";
+        return sList;
+    }
+
+    [Fact]
+    public void ShopDataSourcesListTheVisitorsAddressesRelatedProductsAndCatalogs()
+    {
+        var oClientInfo = goSession();
+        const string sAddresses = "tdAddresses", sProducts = "tdProducts INNER JOIN tdWebshopProducts ON tdWebshopProducts.ProductID=tdProducts.ProductID";
+        mWithData(oClientInfo, () =>
+        {
+            // A visitor without a login has no delivery addresses; with one his own and the active ones linked to it.
+            Assert.Equal("", msList(oClientInfo, "", "DataSourceClause", "DeliveryAddresses", sAddresses, "tdAddresses.AddressID"));
+            ClientValues.gbSetClientValue(oClientInfo, "WebPortalLogin_ContactID", "30700000");
+            Assert.Equal("30700000;30700001;", msList(oClientInfo, "", "DataSourceClause", "DeliveryAddresses", sAddresses, "tdAddresses.AddressID"));
+            Assert.Equal("30700000;", msList(oClientInfo, "", "DataSourceClause", "AddressesLoginAddress", sAddresses, "tdAddresses.AddressID"));
+            // The accessories and alternatives of the product shown; with the shop's conditions only those of its start catalog.
+            Assert.Equal("30700002;30700003;", msList(oClientInfo, "ProductID=30700001", "DataSourceClause", "AdditionalProducts", sProducts, "tdProducts.ProductID"));
+            Assert.Equal("30700004;", msList(oClientInfo, "ProductID=30700001", "DataSourceClause", "AlternativeProducts", sProducts, "tdProducts.ProductID"));
+            Assert.Equal("30700002;", msList(oClientInfo, "ProductID=30700001&ShopID=30700000", "DataSourceClause", "AdditionalProducts_ShopConditions", sProducts, "tdProducts.ProductID"));
+            Assert.Equal("", msList(oClientInfo, "", "DataSourceClause", "AdditionalProducts", sProducts, "tdProducts.ProductID"));
+            // The products of the shop's old price list.
+            Assert.Equal("30700003;", msList(oClientInfo, "ShopID=30700000", "DataSourceClause", "ProductsInOldPriceList", sProducts, "tdProducts.ProductID"));
+            // The direct sub-catalogs of the current catalog; catalogs holding a visible product in their tree.
+            Assert.Equal("30700002;30700003;", msList(oClientInfo, "CurrentCatalogID=30700001", "DataSourceClause", "SubCatalogs", "tdProductCatalogs", "tdProductCatalogs.CatalogID"));
+            Assert.Equal("30700001;30700002;", msList(oClientInfo, "CurrentCatalogID=30700001", "DataSourceClause", "NoEmptyCatalogs", "tdProductCatalogs", "tdProductCatalogs.CatalogID"));
+            // With approvals on, a catalog that needs one is shown only when the shop's customer has it.
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWPPortals SET UseApprovals=-1 WHERE PortalID=1");
+            Assert.Equal("30700001;30700002;30700004;", msList(oClientInfo, "", "DataSourceGeneralClause", "ProductCatalogs", "tdProductCatalogs", "tdProductCatalogs.CatalogID"));
+        },
+            "UPDATE tdWPPortals SET UseApprovals=0 WHERE PortalID=1", "DELETE FROM tdWebShopCatalogApprovals WHERE CatalogID BETWEEN 30700001 AND 30700009",
+            "INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, City, InActive) VALUES (30700000, '30g-0', 'Kunde 30g', 'Bonn', 0), " +
+                "(30700001, '30g-1', 'Lager 30g', 'Bonn', 0), (30700002, '30g-2', 'Alt 30g', 'Bonn', -1), (30700003, '30g-3', 'Fremd 30g', 'Bonn', 0)",
+            "INSERT INTO tdContacts (ContactID, AddressID) VALUES (30700000, 30700000)",
+            "INSERT INTO tdDeliveryAddresses (AddressID, DeliveryAddressID) VALUES (30700000, 30700001), (30700000, 30700002)",
+            "INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode) VALUES (30700001, 'P-30g1', 'TASSE'), (30700002, 'P-30g2', 'UNTERTASSE'), " +
+                "(30700003, 'P-30g3', 'LOEFFEL'), (30700004, 'P-30g4', 'BECHER'), (30700005, 'P-30g5', 'KANNE')",
+            "INSERT INTO tdWebShopProducts (ProductID, HideProduct) VALUES (30700001, 0), (30700002, 0), (30700003, 0), (30700004, 0), (30700005, -1)",
+            "INSERT INTO tdProductProducts (MainProductID, SubProductID, RelationType) VALUES (30700001, 30700002, 1), (30700001, 30700003, 1), (30700001, 30700004, 2)",
+            "INSERT INTO tdProductCatalogs (CatalogID, CatalogName, CatalogTree, RequiresPermission) VALUES (30700001, 'G', '3070.', 0), (30700002, 'T', '3070.0002.', -1), " +
+                "(30700003, 'P', '3070.0003.', -1), (30700004, 'X', '3070.0002.0004.', 0)",
+            "INSERT INTO tdProductCatalogProducts (CatalogID, ProductID) VALUES (30700002, 30700002), (30700003, 30700005), (30700009, 30700003)",
+            "INSERT INTO tdWebShopCatalogApprovals (CatalogID, CustomerID) VALUES (30700002, 9470)",
+            "INSERT INTO tdWPShops (ShopID, PortalID, ShopName, StartCatalog, OldPriceListID) VALUES (30700000, 30700000, 'Shop 30g', 30700001, 30700000)",
+            "INSERT INTO tdPriceListProducts (PriceListID, ProductID, Price) VALUES (30700000, 30700003, 2)");
     }
 }
