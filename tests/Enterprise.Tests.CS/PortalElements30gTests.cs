@@ -186,7 +186,7 @@ public class PortalElements30gTests : IClassFixture<AspSystemTests.WebApp>
             "INSERT INTO tdCountries (CountryID, CountryDesc, CountryGroup) VALUES ('X7', 'Xland', 'EU30g')",
             "INSERT INTO tdShipmentConditions (ShipmentCondName, ShipmentCondDesc, Webshop, UseForType) VALUES ('DHL30g', 'DHL Paket', -1, 0), " +
                 "('Post30g', 'Post Brief', -1, 0), ('Eil30g', 'Eilbote', -1, 2)",
-            "INSERT INTO tdShipmentCountries (ShipmentCondName, CountryID, ExemptAmount, ExemptPriceType, HideInPortal) VALUES ('DHL30g', 'DE', 50, -1, 0), ('Post30g', 'X7', 0, 0, -1)",
+            "INSERT INTO tdShipmentCountries (ShipmentCondName, CountryID, ExemptAmount, ExemptPriceType, HideInPortal) VALUES ('DHL30g', 'DE', 50, 0, 0), ('Post30g', 'X7', 0, 0, -1)",
             "INSERT INTO tdShipmentCountryGroups (ShipmentCondName, CountryGroupName, ExemptAmount) VALUES ('DHL30g', 'EU30g', 100)");
     }
 
