@@ -5356,6 +5356,9 @@ CREATE TABLE IF NOT EXISTS tdBudgetSalesRepresentatives (RepresentativeID intege
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdBudgetSalesRepresentativeGroups (RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer,
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
+-- 039 ChiefInfo per sales-order source: the orders name their source (a text, empty when none).
+CREATE TABLE IF NOT EXISTS tdSalesOrderSources (SourceName varchar(50) PRIMARY KEY, SourceDesc varchar(100));
+ALTER TABLE tdSalesOrders ALTER COLUMN OrderSource DROP NOT NULL, ALTER COLUMN OrderSource DROP DEFAULT, ALTER COLUMN OrderSource TYPE varchar(50);
 -- 016 ReorgStat's purchase run: the purchase totals rebuilt from the details from a start period.
 CREATE OR REPLACE FUNCTION spwfStatPurchaseReorg(lStartPeriod integer) RETURNS void LANGUAGE sql AS $$
   DELETE FROM tdStatPurchaseProducts WHERE PurchasePeriod >= lStartPeriod;
@@ -5522,6 +5525,34 @@ INSERT INTO tdCustomers (CustomerID, CustomerNumber, EUVATNumber, Division) VALU
 INSERT INTO tdEUVATErrorCode (CodeID, Description) VALUES (26500001, 'Fehler 26b') ON CONFLICT DO NOTHING;
 INSERT INTO tdEUVATCheck (CustomerID, EUVATNumber, TaxEUCountry, EUVATErrorCode, EUVATCheckDate, EUVATResultName, EUVATResultCity)
   SELECT 26500001, 'AT26500001', 'AT', 26500001, '2019-05-02', 'A', 'B' WHERE NOT EXISTS (SELECT 1 FROM tdEUVATCheck WHERE CustomerID=26500001);
+-- AddressInfo sets the alignment of the addresses' optional field "portal entry" (108's header).
+INSERT INTO tsEntityOptionalFields (EntityName, FieldName, FieldDesc, DefaultWidth, PosIndex)
+  SELECT 'Addresses', '(SELECT CASE WHEN tdAddresses.CMSEntry=-1 THEN ''x'' ELSE '''' END)', 'Portal', 40, 1
+  WHERE NOT EXISTS (SELECT 1 FROM tsEntityOptionalFields WHERE EntityName='Addresses' AND FieldName LIKE '(SELECT CASE WHEN tdAddresses.CMSEntry%');
+-- Address and contact lists (phone numbers, contact groups), the FMS lists of customers,
+-- suppliers and impersonal accounts (revenue and expense codes, group accounts, cost centres),
+-- the product-supplier lists (price unit, procurement time, minimum quantity)
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS PhoneNrPrivate varchar(50), ADD COLUMN IF NOT EXISTS CarPhone varchar(50);
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS PhoneNr2 varchar(50), ADD COLUMN IF NOT EXISTS CarPhone varchar(50),
+  ADD COLUMN IF NOT EXISTS Communication1 varchar(100), ADD COLUMN IF NOT EXISTS Communication2 varchar(100),
+  ADD COLUMN IF NOT EXISTS Communication3 varchar(100), ADD COLUMN IF NOT EXISTS Communication4 varchar(100),
+  ADD COLUMN IF NOT EXISTS ContactGroup varchar(50), ADD COLUMN IF NOT EXISTS ContactTitle varchar(50);
+CREATE TABLE IF NOT EXISTS tdContactGroups (ContactGroupName varchar(50) PRIMARY KEY, ContactGroupDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdRevenueCodesAddr (RevenueCode integer PRIMARY KEY, RevenueCodeDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdExpenseCodesAddr (ExpenseCode integer PRIMARY KEY, ExpenseCodeDesc varchar(100));
+ALTER TABLE tdGroupAccounts ADD COLUMN IF NOT EXISTS GroupAccountName varchar(50), ADD COLUMN IF NOT EXISTS GroupAccountDesc varchar(100);
+ALTER TABLE tdGroupAccountsS ADD COLUMN IF NOT EXISTS GroupAccountName varchar(50), ADD COLUMN IF NOT EXISTS GroupAccountDesc varchar(100);
+ALTER TABLE tdCostCenter ADD COLUMN IF NOT EXISTS CostCenterDesc varchar(100);
+ALTER TABLE tdCostObjectives ADD COLUMN IF NOT EXISTS CostObjectiveDesc varchar(100);
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS GroupAccount varchar(50), ADD COLUMN IF NOT EXISTS EUTriangularTrade smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DatevAccount varchar(20);
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS ExpenseCode integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS GroupAccount varchar(50),
+  ADD COLUMN IF NOT EXISTS CostCenter integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostObjective integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TaxEUCountry varchar(10), ADD COLUMN IF NOT EXISTS DatevAccount varchar(20);
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostAcc integer NOT NULL DEFAULT 0;
+ALTER TABLE tdProductSuppliers ADD COLUMN IF NOT EXISTS PriceUnit numeric(19,4) NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS ProcurementTime integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS MinQuantity numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PriceDecimals integer NOT NULL DEFAULT 2,
+  ADD COLUMN IF NOT EXISTS DescriptionText text, ADD COLUMN IF NOT EXISTS BundleQuantity numeric(19,4) NOT NULL DEFAULT 0;
 
 -- ---------------------------------------------------------------------------------------------
 -- 118 BusinessTasks.PrintServices: which forms print for a document (gsGetFormsToPrint): per

@@ -350,6 +350,7 @@ public class AddressesList : IRptInterface
                                 {
                                     rsData.get_Fields(j).Value = rsAdresses.get_Fields(j).sValue;
                                 }
+                                bNewContact = true;
                             }
                         }
                     }
