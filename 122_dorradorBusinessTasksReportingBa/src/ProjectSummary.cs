@@ -86,7 +86,7 @@ Sys.Data.Recordset wfIRptInterface.IRptInterface.grsGetRptBody(Sys.Data.ClientIn
   {
     System.Text.StringBuilder sbSQL = new System.Text.StringBuilder("SELECT tdProjects.ProjectID as EntityProjects,tdProjects.ProjectNumber,tdProjects.Matchcode");
     sbSQL.Append(",CASE tdProjects.IsCompleted WHEN 0 THEN " + Sys.Main.Dictionary.gsTranslate(oClientInfo, "Offen").gs2Sql() );
-    sbSQL.Append(" WHEN 1 THEN " + Sys.Main.Dictionary.gsTranslate(oClientInfo, "Abgeschlossen").gs2Sql() + " END as Status");
+    sbSQL.Append(" WHEN -1 THEN " + Sys.Main.Dictionary.gsTranslate(oClientInfo, "Abgeschlossen").gs2Sql() + " END as Status");
     sbSQL.Append(",CAST(0 AS Money) as VK");
     sbSQL.Append(",CAST(0 AS Money) as IW");
     sbSQL.Append(",CAST(0 AS Money) as EK");

@@ -120,7 +120,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             {
                 sSql = "SELECT tdProjects.ProjectID as EntityProjects, tdProjects.ProjectNumber,tdProjects.Matchcode as Description,  tdProjects.Memo, tdCustomers.CustomerID as EntityCustomers, " +
                     "tdCustomers.CustomerNumber,tdAddresses.Matchcode, CASE tdProjects.IsCompleted WHEN 0 THEN " + Dictionary.gsTranslate(oClientInfo, "Offen").gs2Sql() +
-                    $" WHEN 1 THEN {Dictionary.gsTranslate(oClientInfo, "Abgeschlossen").gs2Sql()}" +
+                    $" WHEN -1 THEN {Dictionary.gsTranslate(oClientInfo, "Abgeschlossen").gs2Sql()}" +
                     " END as Status, tdProjects.StartDate, tdDivisions.DivisionDesc,tdProjectGroups.ProjectGroupDesc,tdProjectStates.ProjectStateDesc, du.UserName, tdProjects.MemoText " +
                     " FROM tdProjects INNER JOIN tdCustomers ON tdProjects.CustomerID=tdCustomers.CustomerID INNER JOIN tdDivisions ON tdProjects.DivisionNr=tdDivisions.DivisionID " +
                     "INNER JOIN tdAddresses ON tdCustomers.AddressID=tdAddresses.AddressID LEFT JOIN tdProjectStates ON tdProjectStates.ProjectStateName=tdProjects.ProjectState " +

@@ -3,6 +3,7 @@
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
 // strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, STR, IIF, @@IDENTITY, N'...', DELETE t, INSERT t, db..name,
 // UPDATE t ... FROM joins holding t (first or joined), name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
+// ORDER BY t.a of a UNION,
 // IF EXISTS ... BEGIN ... END ELSE BEGIN ... END, LIKE '[_]',
 // CASE ... THEN '' ELSE <int> END).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
@@ -147,6 +148,13 @@ namespace SqlServer
                 nodes = new List<N> { new N { K = 'w', S = "DELETE" }, new N { K = 'w', S = "FROM" }, nodes[d], new N { K = 'w', S = "WHERE" },
                     new N { K = 'w', S = "ctid" }, new N { K = 'w', S = "IN" }, new N { K = 'g', Kids = sel } };
             }
+            // SELECT t.a AS x ... UNION ... ORDER BY t.a: PostgreSQL orders a union by its output
+            // names only, so t.a becomes x, the name the first SELECT gives it.
+            int u = nodes.FindIndex(n => Is(n, "UNION")), o = nodes.FindLastIndex(n => Is(n, "ORDER"));
+            for (int j = o + 2; u > 0 && o > u && j + 2 < nodes.Count; j++)
+                for (int k = 0; nodes[j].K == 'w' && nodes[j + 1].S == "." && k + 4 < u; k++)
+                    if (Is(nodes[k], nodes[j].S) && nodes[k + 1].S == "." && Is(nodes[k + 2], nodes[j + 2].S) && Is(nodes[k + 3], "AS"))
+                    { nodes.RemoveRange(j, 3); nodes.Insert(j, nodes[k + 4]); break; }
             CaseInts(nodes);
             Collect(nodes, names);
             return R(nodes);

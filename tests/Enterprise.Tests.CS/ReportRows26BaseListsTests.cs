@@ -27,7 +27,9 @@ public class ReportRows26BaseListsTests : IDisposable
         "DELETE FROM tdEUVATCheck WHERE SupplierID BETWEEN 26100001 AND 26100099", "DELETE FROM tdEUVATErrorCode WHERE CodeID=26100001",
         "DELETE FROM tdSCShops WHERE ShopID=26100001", "DELETE FROM tdSCLogging WHERE ShopID=26100001",
         "DELETE FROM tdSalesOrderSources WHERE SourceName LIKE '%-h1'", "DELETE FROM tdSalesOrders WHERE OrderID BETWEEN 26100001 AND 26100099",
-        "DELETE FROM tdStatSalesDetail WHERE StatID BETWEEN 26100001 AND 26100099",
+        "DELETE FROM tdStatSalesDetail WHERE StatID BETWEEN 26100001 AND 26100099", "DELETE FROM tdProjects WHERE ProjectID BETWEEN 26100001 AND 26100099",
+        "DELETE FROM tdProjectOrderPos WHERE ProjectID BETWEEN 26100001 AND 26100099", "DELETE FROM tdDocumentCatalogs WHERE CatalogID BETWEEN 26100001 AND 26100099",
+        "DELETE FROM tdDocuments WHERE DocumentID BETWEEN 26100001 AND 26100099", "DELETE FROM tdDocumentCatalogDocuments WHERE CatalogID BETWEEN 26100001 AND 26100099",
     };
 
     // Addresses A (customer, portal, one portal contact with a memo) and B (customer, two
@@ -73,11 +75,21 @@ public class ReportRows26BaseListsTests : IDisposable
           (26100001, '2032-02-01 11:00', 4, NULL, 'Info h1'), (26100001, '2032-02-03 09:00', 2, NULL, 'Warnung h1')",
         // Four orders of 2032: two from the web shop, one by phone, one without a source.
         "INSERT INTO tdSalesOrderSources (SourceName, SourceDesc) VALUES ('WEB-h1', 'Webshop h1'), ('TEL-h1', 'Telefon h1')",
-        @"INSERT INTO tdSalesOrders (OrderID, OrderNumber, CustomerID, OrderSource) VALUES (26100001, 'AB-h1-1', 26100001, 'WEB-h1'),
-          (26100002, 'AB-h1-2', 26100001, 'TEL-h1'), (26100003, 'AB-h1-3', 26100002, 'WEB-h1'), (26100004, 'AB-h1-4', 26100002, NULL)",
+        @"INSERT INTO tdSalesOrders (OrderID, OrderNumber, CustomerID, OrderSource, ProjectID, OrderTypeDesc, BookingDate, OrderSumGross, TaxSum, CurrUnit) VALUES
+          (26100001, 'AB-h1-1', 26100001, 'WEB-h1', 26100001, 'Auftrag', '2032-01-10', 119, 19, 'EUR'),
+          (26100002, 'AB-h1-2', 26100001, 'TEL-h1', 0, NULL, NULL, 0, 0, NULL), (26100003, 'AB-h1-3', 26100002, 'WEB-h1', 0, NULL, NULL, 0, 0, NULL),
+          (26100004, 'AB-h1-4', 26100002, NULL, 0, NULL, NULL, 0, 0, NULL)",
         @"INSERT INTO tdStatSalesDetail (StatID, OrderID, OrderPosID, SalesDate, SalesPeriod, CustomerID, ProductID, CustomerGroup, Quantity, Turnover, Revenue) VALUES
           (26100001, 26100001, 26100001, '2032-01-10', 2032001, 26100001, 26100002, 'KG h1', 2, 24, 4), (26100002, 26100002, 26100002, '2032-02-10', 2032002, 26100001, 26100002, 'KG h1', 1, 12, 2),
           (26100003, 26100003, 26100003, '2032-02-11', 2032002, 26100002, 26100003, 'KG h1', 3, 30, 6), (26100004, 26100004, 26100004, '2032-03-01', 2032003, 26100002, 26100003, 'KG h1', 1, 10, 1)",
+        // Project A (open, with the order AB-h1-1 and 10 of costs on its order positions) and B (completed)
+        @"INSERT INTO tdProjects (ProjectID, ProjectNumber, Matchcode, CustomerID, DivisionNr, IsCompleted) VALUES
+          (26100001, 'PR-h1-1', 'Projekt h1 A', 26100001, 1, 0), (26100002, 'PR-h1-2', 'Projekt h1 B', 26100002, 1, -1)",
+        "INSERT INTO tdProjectOrderPos (ProjectID, Quantity, Price) VALUES (26100001, 2, 5)",
+        "INSERT INTO tdDocumentCatalogs (CatalogID, CatalogDesc, CatalogTree) VALUES (26100001, 'Katalog h1', '26100001.'), (26100002, 'Unterkatalog h1', '26100001.26100002.')",
+        @"INSERT INTO tdDocuments (DocumentID, DocumentDesc, UserName, CreationDate, DocumentDate) VALUES (26100001, 'Dok h1 A', 'ADM', '2032-01-02', '2032-01-01'),
+          (26100002, 'Dok h1 B', 'ADM', '2032-01-03', '2032-01-02')",
+        "INSERT INTO tdDocumentCatalogDocuments (CatalogID, DocumentID) VALUES (26100001, 26100001), (26100002, 26100002)",
     };
 
     readonly ClientInfo moClientInfo = goSession();
@@ -215,6 +227,38 @@ public class ReportRows26BaseListsTests : IDisposable
         Assert.Equal(new[] { "stimmt überein" }, gasColumn(rs, "EUVATResultName"));
         Assert.Equal(new[] { "stimmt nicht überein" }, gasColumn(rs, "EUVATResultCity"));
         Assert.Equal(new[] { "Ungültig h1" }, gasColumn(rs, "Description"));
+    }
+
+    // 122 projects: open and completed ones (by state), the orders of a project (a union the
+    // stand-in orders by its output name), the project summary with the costs of its order
+    // positions; document catalogs with or without their sub-catalogs; customer groups.
+    [Fact]
+    public void ProjectListsDocumentCatalogsAndGroups()
+    {
+        var oCI = moClientInfo;
+        const string sProjects = "<cboInActive>0</cboInActive><txtProjectFromExt>PR-h1</txtProjectFromExt><txtProjectToExt>PR-h1-9</txtProjectToExt>";
+        var rs = mrsRun(oCI, "Projectslist", "<cboOrderBy>tdProjects.ProjectNumber</cboOrderBy><cboState>1</cboState>" + sProjects);
+        Assert.Equal(new[] { "PR-h1-1", "PR-h1-2" }, gasColumn(rs, "ProjectNumber"));
+        Assert.Equal(new[] { "Offen", "Abgeschlossen" }, gasColumn(rs, "Status"));
+        Assert.Equal(new[] { "K-h1-1", "K-h1-2" }, gasColumn(rs, "CustomerNumber"));
+        Assert.Equal(new[] { "PR-h1-2" }, gasColumn(mrsRun(oCI, "Projectslist", "<cboOrderBy>tdProjects.ProjectNumber</cboOrderBy><cboState>3</cboState>" + sProjects), "ProjectNumber"));
+        rs = mrsRun(oCI, "Projectslist", "<chkOrders>-1</chkOrders><cboState>2</cboState>" + sProjects);
+        Assert.Contains("AB-h1-1", gasColumn(rs, "OrderNumber"));
+        Assert.Contains("100", gasColumn(rs, "OrderSumNet"));
+
+        rs = mrsRun(oCI, "ProjectSummary", "<cboDetails>0</cboDetails><cboState>1</cboState>" + sProjects);
+        Assert.Equal(new[] { "Offen", "Abgeschlossen" }, gasColumn(rs, "Status"));
+        Assert.Equal(new[] { "-10", "0" }, gasColumn(rs, "FK"));
+        Assert.Equal(new[] { "-10", "0" }, gasColumn(rs, "Summe"));
+
+        rs = mrsRun(oCI, "DocumentCatalogs", "<cboOrder>D.DocumentDesc</cboOrder><txtCatalog>26100001</txtCatalog>");
+        Assert.Equal(new[] { "Dok h1 A" }, gasColumn(rs, "DocumentDesc"));
+        rs = mrsRun(oCI, "DocumentCatalogs", "<cboOrder>D.DocumentDesc</cboOrder><txtCatalog>26100001</txtCatalog><chkSubCatalogs>-1</chkSubCatalogs>");
+        Assert.Equal(new[] { "Dok h1 A", "Dok h1 B" }, gasColumn(rs, "DocumentDesc"));
+        Assert.Equal(new[] { "Administrator", "Administrator" }, gasColumn(rs, "UserName"));
+
+        rs = mrsRun(oCI, "GroupsList", "<cboMode>2</cboMode><cboOrder>GroupName</cboOrder>");
+        Assert.Equal("Kunden h1", gasColumn(rs, "CustomerGroupDesc")[Array.IndexOf(gasColumn(rs, "CustomerGroupName"), "KG h1")]);
     }
 
     // 044 shop connector log (newest first, by type and by day) and 039 chief info per order
