@@ -5359,6 +5359,11 @@ CREATE TABLE IF NOT EXISTS tdBudgetSalesRepresentativeGroups (RepresentativeGrou
 -- 039 ChiefInfo per sales-order source: the orders name their source (a text, empty when none).
 CREATE TABLE IF NOT EXISTS tdSalesOrderSources (SourceName varchar(50) PRIMARY KEY, SourceDesc varchar(100));
 ALTER TABLE tdSalesOrders ALTER COLUMN OrderSource DROP NOT NULL, ALTER COLUMN OrderSource DROP DEFAULT, ALTER COLUMN OrderSource TYPE varchar(50);
+-- ChiefInfo's plan of product groups per set view, its fiscal years (LEFT of the period number)
+-- and its calendar weeks (the database's function fnIsoWeek).
+ALTER TABLE tdBudgetSalesProductGroups ADD COLUMN IF NOT EXISTS CombinationsMark smallint NOT NULL DEFAULT 0;
+CREATE OR REPLACE FUNCTION left(integer, integer) RETURNS text LANGUAGE sql IMMUTABLE AS $$ SELECT left($1::text, $2) $$;
+CREATE OR REPLACE FUNCTION fnIsoWeek(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS $$ SELECT CAST(EXTRACT(week FROM $1) AS integer) $$;
 -- 016 ReorgStat's purchase run: the purchase totals rebuilt from the details from a start period.
 CREATE OR REPLACE FUNCTION spwfStatPurchaseReorg(lStartPeriod integer) RETURNS void LANGUAGE sql AS $$
   DELETE FROM tdStatPurchaseProducts WHERE PurchasePeriod >= lStartPeriod;

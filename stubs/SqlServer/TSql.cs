@@ -1,7 +1,8 @@
 // Rewrites the T-SQL of the program's statements into PostgreSQL: a small tokenizer builds a tree
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
-// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, STR, IIF, @@IDENTITY, N'...', DELETE t, INSERT t, db..name,
+// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, STR, IIF, @@IDENTITY, @@DATEFIRST (7: DATEPART's
+// weekdays count from Sunday), N'...', DELETE t, INSERT t, db..name,
 // UPDATE t ... FROM joins holding t (first or joined), name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
 // ORDER BY t.a of a UNION,
 // IF EXISTS ... BEGIN ... END ELSE BEGIN ... END, LIKE '[_]',
@@ -311,7 +312,7 @@ namespace SqlServer
                     case 'o': Add(sb, n.S == "+" && (L[Math.Max(i - 1, 0)].K == 's' || nx?.K == 's') ? "||" : n.S); break;
                     case 'w':
                         string u = n.S.ToUpperInvariant();
-                        Add(sb, u == "@@IDENTITY" ? "LASTVAL()" : u == "CURRENT_TIMESTAMP" ? "LOCALTIMESTAMP" : u == "LIKE" ? "ILIKE" : u == "BINARY" ? "\"binary\"" : n.S);   // a column Binary: reserved in PostgreSQL
+                        Add(sb, u == "@@IDENTITY" ? "LASTVAL()" : u == "@@DATEFIRST" ? "7" : u == "CURRENT_TIMESTAMP" ? "LOCALTIMESTAMP" : u == "LIKE" ? "ILIKE" : u == "BINARY" ? "\"binary\"" : n.S);   // a column Binary: reserved in PostgreSQL
                         break;
                     default: Add(sb, n.S); break;
                 }

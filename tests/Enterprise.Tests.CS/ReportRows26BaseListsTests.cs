@@ -27,7 +27,7 @@ public class ReportRows26BaseListsTests : IDisposable
         "DELETE FROM tdEUVATCheck WHERE SupplierID BETWEEN 26100001 AND 26100099", "DELETE FROM tdEUVATErrorCode WHERE CodeID=26100001",
         "DELETE FROM tdSCShops WHERE ShopID=26100001", "DELETE FROM tdSCLogging WHERE ShopID=26100001",
         "DELETE FROM tdSalesOrderSources WHERE SourceName LIKE '%-h1'", "DELETE FROM tdSalesOrders WHERE OrderID BETWEEN 26100001 AND 26100099",
-        "DELETE FROM tdStatSalesDetail WHERE StatID BETWEEN 26100001 AND 26100099", "DELETE FROM tdProjects WHERE ProjectID BETWEEN 26100001 AND 26100099",
+        "DELETE FROM tdStatSalesDetail WHERE StatID BETWEEN 26100001 AND 26100099", "DELETE FROM tdStatSalesCustomerGroups WHERE CustomerGroup='KG h1'", "DELETE FROM tdProjects WHERE ProjectID BETWEEN 26100001 AND 26100099",
         "DELETE FROM tdProjectOrderPos WHERE ProjectID BETWEEN 26100001 AND 26100099", "DELETE FROM tdDocumentCatalogs WHERE CatalogID BETWEEN 26100001 AND 26100099",
         "DELETE FROM tdDocuments WHERE DocumentID BETWEEN 26100001 AND 26100099", "DELETE FROM tdDocumentCatalogDocuments WHERE CatalogID BETWEEN 26100001 AND 26100099",
     };
@@ -82,6 +82,8 @@ public class ReportRows26BaseListsTests : IDisposable
         @"INSERT INTO tdStatSalesDetail (StatID, OrderID, OrderPosID, SalesDate, SalesPeriod, CustomerID, ProductID, CustomerGroup, Quantity, Turnover, Revenue) VALUES
           (26100001, 26100001, 26100001, '2032-01-10', 2032001, 26100001, 26100002, 'KG h1', 2, 24, 4), (26100002, 26100002, 26100002, '2032-02-10', 2032002, 26100001, 26100002, 'KG h1', 1, 12, 2),
           (26100003, 26100003, 26100003, '2032-02-11', 2032002, 26100002, 26100003, 'KG h1', 3, 30, 6), (26100004, 26100004, 26100004, '2032-03-01', 2032003, 26100002, 26100003, 'KG h1', 1, 10, 1)",
+        // the customer groups' totals as the statistics reorganisation sums them
+        "INSERT INTO tdStatSalesCustomerGroups (CustomerGroup, SalesPeriod, Quantity, Turnover, Revenue) VALUES ('KG h1', 2032001, 2, 24, 4), ('KG h1', 2032002, 4, 42, 8), ('KG h1', 2032003, 1, 10, 1)",
         // Project A (open, with the order AB-h1-1 and 10 of costs on its order positions) and B (completed)
         @"INSERT INTO tdProjects (ProjectID, ProjectNumber, Matchcode, CustomerID, DivisionNr, IsCompleted) VALUES
           (26100001, 'PR-h1-1', 'Projekt h1 A', 26100001, 1, 0), (26100002, 'PR-h1-2', 'Projekt h1 B', 26100002, 1, -1)",
@@ -283,5 +285,15 @@ public class ReportRows26BaseListsTests : IDisposable
         Assert.Equal(new[] { "1", "5" }, gasColumn(rs, "Quantity"));
         Assert.Equal(new[] { "12", "54" }, gasColumn(rs, "Turnover"));
         Assert.Equal(new[] { "CheckBox", "Gesamt", "", "6,00", "66,00" }, masFooter(oCI, "ChiefInfo", sChief));
+        // per weekday (counted from Sunday, as the server's first day), calendar week and fiscal year
+        string sTurnover = "<cboCompareValues>0</cboCompareValues><cboPeriodFrom>2032001</cboPeriodFrom><cboPeriodTo>2032012</cboPeriodTo><chkTurnover>-1</chkTurnover><cboOrder>Key</cboOrder>";
+        rs = mrsRun(oCI, "ChiefInfo", "<cboRowView>weekdays</cboRowView>" + sTurnover);
+        Assert.Equal(new[] { "Montag", "Dienstag", "Mittwoch", "Samstag" }, gasColumn(rs, "KeyView"));
+        Assert.Equal(new[] { "10", "12", "30", "24" }, gasColumn(rs, "Turnover"));
+        Assert.Equal(new[] { "CheckBox", "Gesamt", "76,00" }, masFooter(oCI, "ChiefInfo", "<cboRowView>weekdays</cboRowView>" + sTurnover));
+        rs = mrsRun(oCI, "ChiefInfo", "<cboRowView>weeks</cboRowView>" + sTurnover);
+        Assert.Equal(new[] { "2", "7", "10" }, gasColumn(rs, "KeyView"));
+        Assert.Equal(new[] { "24", "42", "10" }, gasColumn(rs, "Turnover"));
+        Assert.Equal(new[] { "76" }, gasColumn(mrsRun(oCI, "ChiefInfo", "<cboRowView>fiscalyears</cboRowView>" + sTurnover), "Turnover"));
     }
 }
