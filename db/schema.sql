@@ -5558,6 +5558,11 @@ ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS InActive smallint NOT 
 ALTER TABLE tdProductSuppliers ADD COLUMN IF NOT EXISTS PriceUnit numeric(19,4) NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS ProcurementTime integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS MinQuantity numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PriceDecimals integer NOT NULL DEFAULT 2,
   ADD COLUMN IF NOT EXISTS DescriptionText text, ADD COLUMN IF NOT EXISTS BundleQuantity numeric(19,4) NOT NULL DEFAULT 0;
+-- The supplier list's bank data (when the user shows its columns) and, in the merchandise
+-- edition, its representatives and delivery conditions.
+ALTER TABLE tdBankDataS ADD COLUMN IF NOT EXISTS SEPAMandat varchar(50), ADD COLUMN IF NOT EXISTS SEPADate timestamp;
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS Representative integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DeliveryCondition varchar(50);
+CREATE TABLE IF NOT EXISTS tdDeliveryConditions (DeliveryCondName varchar(50) PRIMARY KEY, DeliveryCondDesc varchar(100));
 
 -- ---------------------------------------------------------------------------------------------
 -- 118 BusinessTasks.PrintServices: which forms print for a document (gsGetFormsToPrint): per

@@ -22,6 +22,8 @@ public class ReportRows26BaseListsTests : IDisposable
         "DELETE FROM tdProductTypes WHERE ProductTypeID=26100001", "DELETE FROM tdProducts WHERE ProductID BETWEEN 26100001 AND 26100099",
         "DELETE FROM tdProductCombinations WHERE MainProductID=26100001", "DELETE FROM tdProductCustomers WHERE CustomerID=26100001",
         "DELETE FROM tdProductCustomerPrices WHERE PriceID BETWEEN 26100001 AND 26100099", "DELETE FROM tdProductSuppliers WHERE SupplierID=26100001",
+        "DELETE FROM tdProductSupplierPrices WHERE SupplierID=26100001", "DELETE FROM tdBankDataS WHERE BankDataID=26100001",
+        "DELETE FROM tsReportingSettings WHERE SettingID=26100001", "DELETE FROM tsReportingSettingCols WHERE SettingID=26100001", "DELETE FROM tdProductSupplierDiscounts WHERE SupplierID=26100001",
         "DELETE FROM tdProductUsages WHERE ProductUsageID=26100001", "DELETE FROM tdProductProducts WHERE MainProductID=26100002",
         "DELETE FROM tdManufacturers WHERE ManufacturerID BETWEEN 26100001 AND 26100099", "DELETE FROM tdRepresentatives WHERE RepresentativeID=26100001",
         "DELETE FROM tdEUVATCheck WHERE SupplierID BETWEEN 26100001 AND 26100099", "DELETE FROM tdEUVATErrorCode WHERE CodeID=26100001",
@@ -68,6 +70,8 @@ public class ReportRows26BaseListsTests : IDisposable
         "INSERT INTO tdProductCustomers (CustomerID, ProductID, CurrUnit, ReferenceNumber) VALUES (26100001, 26100002, 'EUR', 'REF-h1')",
         "INSERT INTO tdProductCustomerPrices (PriceID, CustomerID, ProductID, Quantity, Price) VALUES (26100001, 26100001, 26100002, 1, 12), (26100002, 26100001, 26100002, 10, 11)",
         "INSERT INTO tdProductSuppliers (ProductID, SupplierID, ProductPurchaseNumber, Price, Discount, CurrUnit, PriceUnit) VALUES (26100002, 26100001, 'B-h1', 10, 10, 'EUR', 1)",
+        "INSERT INTO tdProductSupplierPrices (PriceID, SupplierID, ProductID, Quantity, Price) VALUES (26100001, 26100001, 26100002, 10, 9), (26100002, 26100001, 26100002, 50, 8)",
+        "INSERT INTO tdProductSupplierDiscounts (DiscountID, SupplierID, ProductID, Quantity, Discount) VALUES (26100001, 26100001, 26100002, 10, 15)",
         "INSERT INTO tdProductUsages (ProductUsageID, ProductUsageDesc) VALUES (26100001, 'Zubehör h1')",
         "INSERT INTO tdProductProducts (MainProductID, SubProductID, RelationType, Quantity) VALUES (26100002, 26100003, 26100001, 1)",
         "INSERT INTO tdSCShops (ShopID, ShopDesc) VALUES (26100001, 'Shop h1')",
@@ -185,11 +189,20 @@ public class ReportRows26BaseListsTests : IDisposable
         rs = mrsRun(oCI, "ProductSuppliersList", "<cboOrder>tdSuppliers.SupplierNumber</cboOrder><cboPriceReduction>0</cboPriceReduction>" + sProducts);
         Assert.Equal(new[] { "S-h1-1" }, gasColumn(rs, "SupplierNumber"));
         Assert.Equal(new[] { "9,0000" }, gasColumn(rs, "CostPrice"));
-        rs = mrsRun(oCI, "SupplierProductsList", "<cboOrder>tdProducts.ProductNumber</cboOrder><cboPriceReduction>0</cboPriceReduction>"
-            + "<txtSupplierFromExt>S-h1</txtSupplierFromExt><txtSupplierToExt>S-h1-9</txtSupplierToExt>");
+        // the scale prices follow the condition, each less the supplier's discount of 10 %
+        rs = mrsRun(oCI, "ProductSuppliersList", "<cboOrder>tdSuppliers.SupplierNumber</cboOrder><cboPriceReduction>1</cboPriceReduction>" + sProducts);
+        Assert.Equal(new[] { "10,00", "9,00", "8,00" }, gasColumn(rs, "Price"));
+        Assert.Equal(new[] { "9,0000", "8,1000", "7,2000" }, gasColumn(rs, "CostPrice"));
+        Assert.Equal(new[] { "0", "10", "50" }, gasColumn(rs, "MinQuantity"));
+        const string sSupplier = "<cboOrder>tdProducts.ProductNumber</cboOrder><txtSupplierFromExt>S-h1</txtSupplierFromExt><txtSupplierToExt>S-h1-9</txtSupplierToExt>";
+        rs = mrsRun(oCI, "SupplierProductsList", "<cboPriceReduction>0</cboPriceReduction>" + sSupplier);
         Assert.Equal(new[] { "P-h1-2" }, gasColumn(rs, "ProductNumber"));
         Assert.Equal(new[] { "10,00" }, gasColumn(rs, "Price"));
         Assert.Equal(new[] { "9,0000" }, gasColumn(rs, "CostPrice"));
+        // a scale discount of 15 % from 10 pieces takes the place of the 10 %
+        rs = mrsRun(oCI, "SupplierProductsList", "<cboPriceReduction>2</cboPriceReduction>" + sSupplier);
+        Assert.Equal(new[] { "10", "15" }, gasColumn(rs, "Discount"));
+        Assert.Equal(new[] { "9,0000", "8,5000" }, gasColumn(rs, "CostPrice"));
 
         const string sExtra = "<txtProductNumberFromExt>P-h1</txtProductNumberFromExt><txtProductNumberToExt>P-h1-9</txtProductNumberToExt>";
         rs = mrsRun(oCI, "ProductsExtraProducts", "<cboRelationType>1</cboRelationType>" + sExtra);
@@ -219,6 +232,23 @@ public class ReportRows26BaseListsTests : IDisposable
         Assert.Equal(new[] { "S-h1-1" }, gasColumn(rs, "SupplierNumber"));
         Assert.Equal(new[] { "Aufwand h1" }, gasColumn(rs, "ExpenseCodeDesc"));
         Assert.Equal(new[] { "Vorsteuer h1" }, gasColumn(rs, "TaxDesc"));
+
+        rs = mrsRun(oCI, "SuppliersList", "<cboOrder>SupplierNumber</cboOrder><txtSupplierFromExt>S-h1</txtSupplierFromExt><txtSupplierToExt>S-h1-9</txtSupplierToExt>");
+        Assert.Equal(new[] { "S-h1-1", "S-h1-2" }, gasColumn(rs, "SupplierNumber"));
+        Assert.Equal(new[] { "Adr h1 D", "Adr h1 B" }, gasColumn(rs, "Matchcode"));
+        // with the IBAN column shown (the user's report setting) the suppliers' bank data joins in
+        Exec(oCI, "INSERT INTO tsReportingSettings (SettingID, ReportingSettingName, UserName) VALUES (26100001, 'SuppliersList', "
+            + DataTools.gsStr2Sql(oCI.oClientProperties.sCurrentUser) + ")");
+        Exec(oCI, "INSERT INTO tsReportingSettingCols (SettingID, ShowCol, ColDesc) VALUES (26100001, -1, 'IBAN')");
+        Exec(oCI, "INSERT INTO tdBankDataS (BankDataID, SupplierID, BankIBAN, SEPAMandat) VALUES (26100001, 26100001, 'AT611904300234573201', 'M-h1')");
+        oCI.oSessionCache.gbSetValue("Reporting", "Settings", "Name", "SuppliersList");
+        rs = mrsRun(oCI, "SuppliersList", "<cboOrder>SupplierNumber</cboOrder><txtSupplierFromExt>S-h1</txtSupplierFromExt><txtSupplierToExt>S-h1-9</txtSupplierToExt>");
+        Assert.Equal(new[] { "AT611904300234573201", "" }, gasColumn(rs, "BankIBAN"));
+        Assert.Equal(new[] { "M-h1", "" }, gasColumn(rs, "SEPAMandat"));
+        oCI.oSessionCache.gbSetValue("Reporting", "Settings", "Name", "");
+        rs = mrsRun(oCI, "FMSImpersonalAccountsList", "<txtImpersonalAccFromExt>26b4711</txtImpersonalAccFromExt><txtImpersonalAccToExt>26b4711</txtImpersonalAccToExt>");
+        Assert.Equal(new[] { "Konto 26b" }, gasColumn(rs, "AccountDesc"));
+        Assert.Equal(new[] { "Nach Kontoart" }, gasColumn(rs, "CostAccInfo"));
 
         rs = mrsRun(oCI, "RepCustList", "<cboOrder>c.CustomerNumber</cboOrder><txtRepresentativeFromExt>V-h1</txtRepresentativeFromExt><txtRepresentativeToExt>V-h1-9</txtRepresentativeToExt>");
         Assert.Equal(new[] { "K-h1-1", "K-h1-2" }, gasColumn(rs, "CustomerNumber"));
