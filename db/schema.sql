@@ -5563,6 +5563,9 @@ ALTER TABLE tdProductSuppliers ADD COLUMN IF NOT EXISTS PriceUnit numeric(19,4) 
 ALTER TABLE tdBankDataS ADD COLUMN IF NOT EXISTS SEPAMandat varchar(50), ADD COLUMN IF NOT EXISTS SEPADate timestamp;
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS Representative integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DeliveryCondition varchar(50);
 CREATE TABLE IF NOT EXISTS tdDeliveryConditions (DeliveryCondName varchar(50) PRIMARY KEY, DeliveryCondDesc varchar(100));
+-- The address lists' inactive prospects; the project lists' sub-groups (the group tree).
+ALTER TABLE tdProspects ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdProjectGroups ADD COLUMN IF NOT EXISTS ProjectGroupTree varchar(255);
 
 -- ---------------------------------------------------------------------------------------------
 -- 118 BusinessTasks.PrintServices: which forms print for a document (gsGetFormsToPrint): per
