@@ -5364,6 +5364,9 @@ ALTER TABLE tdSalesOrders ALTER COLUMN OrderSource DROP NOT NULL, ALTER COLUMN O
 ALTER TABLE tdBudgetSalesProductGroups ADD COLUMN IF NOT EXISTS CombinationsMark smallint NOT NULL DEFAULT 0;
 CREATE OR REPLACE FUNCTION left(integer, integer) RETURNS text LANGUAGE sql IMMUTABLE AS $$ SELECT left($1::text, $2) $$;
 CREATE OR REPLACE FUNCTION fnIsoWeek(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS $$ SELECT CAST(EXTRACT(week FROM $1) AS integer) $$;
+-- ChiefInfo's matrix per sales date quotes its dates as the German server reads them (15.01.2019):
+-- the database takes day-month-year input, as a German SQL Server login does.
+DO $$ BEGIN EXECUTE format('ALTER DATABASE %I SET DateStyle = %L', current_database(), 'ISO, DMY'); END $$;
 -- 016 ReorgStat's purchase run: the purchase totals rebuilt from the details from a start period.
 CREATE OR REPLACE FUNCTION spwfStatPurchaseReorg(lStartPeriod integer) RETURNS void LANGUAGE sql AS $$
   DELETE FROM tdStatPurchaseProducts WHERE PurchasePeriod >= lStartPeriod;

@@ -325,5 +325,16 @@ public class ReportRows26BaseListsTests : IDisposable
         Assert.Equal(new[] { "2", "7", "10" }, gasColumn(rs, "KeyView"));
         Assert.Equal(new[] { "24", "42", "10" }, gasColumn(rs, "Turnover"));
         Assert.Equal(new[] { "76" }, gasColumn(mrsRun(oCI, "ChiefInfo", "<cboRowView>fiscalyears</cboRowView>" + sTurnover), "Turnover"));
+        // the matrix of order sources by sales day (the days quoted as the German server reads them)
+        string sMatrix = "<cboRowView>salesordersources</cboRowView><cboColViewMatrix>salesdates</cboColViewMatrix><chkMatrix>-1</chkMatrix>"
+            + "<cboDataMatrix>Turnover</cboDataMatrix><cboCurrency>EUR</cboCurrency>" + sTurnover;
+        rs = mrsRun(oCI, "ChiefInfo", sMatrix);
+        Assert.Equal(new[] { "TEL-h1", "WEB-h1" }, gasColumn(rs, "KeyView"));
+        rs.MoveFirst();
+        rs.MoveNext();
+        var asWeb = new string[rs.Fields.Count()];
+        for (int i = 0; i < asWeb.Length; i++) asWeb[i] = rs.get_Fields(i).sValue;
+        Assert.Equal(new[] { "-1", "WEB-h1", "WEB-h1", "24", "", "30", "", "54" }, asWeb);
+        Assert.Equal(new[] { "CheckBox", "Gesamt", "24,00", "12,00", "30,00", "0,00", "66,00" }, masFooter(oCI, "ChiefInfo", sMatrix));
     }
 }
