@@ -324,6 +324,7 @@ public class AddressesList : IRptInterface
                                             rsData.get_Fields(nFldFix).Value = rsAdresses.get_Fields(nFldFix).sValue;
                                         }
                                     }
+                                    rsData.get_Fields(nFldFix).Value = rsAdresses.get_Fields(nFldFix).sValue;
                                     if (bShowMemos)
                                     {
                                         nFldFix += 1;

@@ -42,12 +42,14 @@ public class ReportRows26BaseListsTests : IDisposable
           (26100001, 'A-h1-1', 'Adr h1 A', 'Alpha h1 GmbH', 'Weg 1', '10001', 'Aberg', '0301', 'Memo h1', -1, 0),
           (26100002, 'A-h1-2', 'Adr h1 B', 'Beta h1 KG', NULL, '20002', 'Bstadt', NULL, NULL, 0, 0),
           (26100003, 'A-h1-3', 'Adr h1 C', 'Gamma h1 alt', NULL, NULL, NULL, NULL, NULL, -1, -1),
-          (26100004, 'A-h1-4', 'Adr h1 D', 'Delta h1 Lieferant', NULL, NULL, 'Dorf', NULL, NULL, 0, 0)",
+          (26100004, 'A-h1-4', 'Adr h1 D', 'Delta h1 Lieferant', NULL, NULL, 'Dorf', NULL, NULL, 0, 0),
+          (26100005, 'A-h1-5', 'Adr h1 E', 'Epsilon h1 alt', NULL, NULL, NULL, NULL, NULL, 0, -1)",
         @"INSERT INTO tdContacts (ContactID, AddressID, ContactNumber, Matchcode, LastName, FirstName, PhoneNr, BirthDate, CMSEntry, InActive) VALUES
           (26100001, 26100001, 'C-h1-1', 'Kontakt h1', 'Kurz', 'Karl', '0302', '1980-03-10', -1, 0),
           (26100002, 26100002, 'C-h1-2', 'Kontakt h1 B', 'Lang', 'Lena', NULL, '1990-03-05', 0, 0),
           (26100003, 26100002, 'C-h1-3', 'Kontakt h1 C', 'Alt', 'Anton', NULL, '1970-03-07', -1, -1),
-          (26100004, 26100004, 'C-h1-4', 'Kontakt h1 D', 'Mai', 'Mia', NULL, '1985-05-01', 0, 0)",
+          (26100004, 26100004, 'C-h1-4', 'Kontakt h1 D', 'Mai', 'Mia', NULL, '1985-05-01', 0, 0),
+          (26100005, 26100005, 'C-h1-5', 'Kontakt h1 E', 'Ende', 'Emil', NULL, NULL, 0, 0)",
         "INSERT INTO tdTaxBusinessPartners (TaxID, TaxDesc, SalesTax) VALUES (26100001, 'Inland h1', -1), (26100002, 'Vorsteuer h1', 0)",
         "INSERT INTO tdRevenueCodesAddr (RevenueCode, RevenueCodeDesc) VALUES (26100001, 'Erlös h1')",
         "INSERT INTO tdExpenseCodesAddr (ExpenseCode, ExpenseCodeDesc) VALUES (26100001, 'Aufwand h1')",
@@ -143,11 +145,14 @@ public class ReportRows26BaseListsTests : IDisposable
         Assert.Equal("Telefon: 0301<BR>", gasColumn(rs, "fldColumnPhone")[0]);
         rs = mrsRun(oCI, "AddressesList", "<cboUse>1</cboUse><chkColumnLayout>-1</chkColumnLayout><chkShowMemos>-1</chkShowMemos>" + sUse + sMatch);
         Assert.Equal(new[] { "K-h1-1", "K-h1-2" }, gasColumn(rs, "fldColumnClientNumber"));
-        // the inactive address C (asked for) has no contacts: one line, not one more for the memos
+        // inactive addresses asked for: C without contacts in one line (not one more for the
+        // memos), the contact lines of D and E with their address marked inactive or not
         rs = mrsRun(oCI, "AddressesList", "<cboUse>7</cboUse><cboShowInactiveAdress>2</cboShowInactiveAdress><cboShowInactiveCusSupPros>0</cboShowInactiveCusSupPros>"
             + "<cboOrder>Matchcode</cboOrder><chkColumnLayout>-1</chkColumnLayout><chkShowContacts>-1</chkShowContacts><chkShowMemos>-1</chkShowMemos>"
-            + "<txtMatchcodeFrom>Adr h1 C</txtMatchcodeFrom><txtMatchcodeTo>Adr h1 C</txtMatchcodeTo>");
-        Assert.Equal(new[] { "<B>Adr h1 C</B>" }, gasColumn(rs, "fldAddress0"));
+            + "<txtMatchcodeFrom>Adr h1 C</txtMatchcodeFrom><txtMatchcodeTo>Adr h1 E</txtMatchcodeTo>");
+        Assert.Equal(new[] { "<B>Adr h1 C</B>", "<B>Adr h1 D</B>", "<B>Adr h1 E</B>" }, gasColumn(rs, "fldAddress0"));
+        Assert.Equal(new[] { "x", "", "x" }, gasColumn(rs, "fldAddress28"));
+        Assert.Equal(new[] { "", "Mai", "Ende" }, gasColumn(rs, "fldContact3"));
 
         rs = mrsRun(oCI, "BirthdayList", "<cboUse>7</cboUse><txtBirthDateFrom>01.03.2032</txtBirthDateFrom><txtBirthDateTo>31.03.2032</txtBirthDateTo>"
             + "<chkShowAge>-1</chkShowAge><chkShowCompanyName>-1</chkShowCompanyName>" + sMatch);
