@@ -324,6 +324,7 @@ public class AddressesList : IRptInterface
                                             rsData.get_Fields(nFldFix).Value = rsAdresses.get_Fields(nFldFix).sValue;
                                         }
                                     }
+                                    rsData.get_Fields(nFldFix).Value = rsAdresses.get_Fields(nFldFix).sValue;
                                     if (bShowMemos)
                                     {
                                         nFldFix += 1;
@@ -350,6 +351,7 @@ public class AddressesList : IRptInterface
                                 {
                                     rsData.get_Fields(j).Value = rsAdresses.get_Fields(j).sValue;
                                 }
+                                bNewContact = true;
                             }
                         }
                     }

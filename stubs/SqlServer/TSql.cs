@@ -1,8 +1,10 @@
 // Rewrites the T-SQL of the program's statements into PostgreSQL: a small tokenizer builds a tree
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
-// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, STR, IIF, @@IDENTITY, N'...', DELETE t, INSERT t, db..name,
+// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, STR, IIF, @@IDENTITY, @@DATEFIRST (7: DATEPART's
+// weekdays count from Sunday), N'...', DELETE t, INSERT t, db..name,
 // UPDATE t ... FROM joins holding t (first or joined), name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
+// ORDER BY t.a of a UNION,
 // IF EXISTS ... BEGIN ... END ELSE BEGIN ... END, LIKE '[_]',
 // CASE ... THEN '' ELSE <int> END).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
@@ -147,6 +149,13 @@ namespace SqlServer
                 nodes = new List<N> { new N { K = 'w', S = "DELETE" }, new N { K = 'w', S = "FROM" }, nodes[d], new N { K = 'w', S = "WHERE" },
                     new N { K = 'w', S = "ctid" }, new N { K = 'w', S = "IN" }, new N { K = 'g', Kids = sel } };
             }
+            // SELECT t.a AS x ... UNION ... ORDER BY t.a: PostgreSQL orders a union by its output
+            // names only, so t.a becomes x, the name the first SELECT gives it.
+            int u = nodes.FindIndex(n => Is(n, "UNION")), o = nodes.FindLastIndex(n => Is(n, "ORDER"));
+            for (int j = o + 2; u > 0 && o > u && j + 2 < nodes.Count; j++)
+                for (int k = 0; nodes[j].K == 'w' && nodes[j + 1].S == "." && k + 4 < u; k++)
+                    if (Is(nodes[k], nodes[j].S) && nodes[k + 1].S == "." && Is(nodes[k + 2], nodes[j + 2].S) && Is(nodes[k + 3], "AS"))
+                    { nodes.RemoveRange(j, 3); nodes.Insert(j, nodes[k + 4]); break; }
             CaseInts(nodes);
             Collect(nodes, names);
             return R(nodes);
@@ -303,7 +312,7 @@ namespace SqlServer
                     case 'o': Add(sb, n.S == "+" && (L[Math.Max(i - 1, 0)].K == 's' || nx?.K == 's') ? "||" : n.S); break;
                     case 'w':
                         string u = n.S.ToUpperInvariant();
-                        Add(sb, u == "@@IDENTITY" ? "LASTVAL()" : u == "CURRENT_TIMESTAMP" ? "LOCALTIMESTAMP" : u == "LIKE" ? "ILIKE" : u == "BINARY" ? "\"binary\"" : n.S);   // a column Binary: reserved in PostgreSQL
+                        Add(sb, u == "@@IDENTITY" ? "LASTVAL()" : u == "@@DATEFIRST" ? "7" : u == "CURRENT_TIMESTAMP" ? "LOCALTIMESTAMP" : u == "LIKE" ? "ILIKE" : u == "BINARY" ? "\"binary\"" : n.S);   // a column Binary: reserved in PostgreSQL
                         break;
                     default: Add(sb, n.S); break;
                 }
