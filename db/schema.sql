@@ -5657,10 +5657,8 @@ CREATE TABLE IF NOT EXISTS tdBudgetSalesRepresentativeGroups (RepresentativeGrou
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
 -- 039 ChiefInfo per sales-order source: the orders name their source (a text, empty when none).
 CREATE TABLE IF NOT EXISTS tdSalesOrderSources (SourceName varchar(50) PRIMARY KEY, SourceDesc varchar(100));
-ALTER TABLE tdSalesOrders ALTER COLUMN OrderSource DROP NOT NULL, ALTER COLUMN OrderSource DROP DEFAULT, ALTER COLUMN OrderSource TYPE varchar(50);
 -- ChiefInfo's plan of product groups per set view, its fiscal years (LEFT of the period number)
 -- and its calendar weeks (the database's function fnIsoWeek).
-ALTER TABLE tdBudgetSalesProductGroups ADD COLUMN IF NOT EXISTS CombinationsMark smallint NOT NULL DEFAULT 0;
 CREATE OR REPLACE FUNCTION left(integer, integer) RETURNS text LANGUAGE sql IMMUTABLE AS $$ SELECT left($1::text, $2) $$;
 CREATE OR REPLACE FUNCTION fnIsoWeek(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS $$ SELECT CAST(EXTRACT(week FROM $1) AS integer) $$;
 -- ChiefInfo's matrix per sales date quotes its dates as the German server reads them (15.01.2019):
@@ -6086,7 +6084,6 @@ CREATE TABLE IF NOT EXISTS tdCommissionPaymentBatches (BatchID integer PRIMARY K
 CREATE TABLE IF NOT EXISTS tdCommissionPayments (BatchID integer, CommissionID integer, CommissionFactor numeric(19,4) NOT NULL DEFAULT 0,
   CommissionValue numeric(19,4) NOT NULL DEFAULT 0, PaymentDate timestamp, PaymentValue numeric(19,4) NOT NULL DEFAULT 0);
 -- 133: the sources a sales order came from (tdSalesOrders.OrderSource), shown in the maturity list.
-CREATE TABLE IF NOT EXISTS tdSalesOrderSources (SourceName varchar(50) PRIMARY KEY, SourceDesc varchar(255));
 -- 070's report field types that no row named: pictures of an address and a product, a horizontal
 -- rule, the dialog and a parameter of a data source.
 INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES
