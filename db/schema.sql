@@ -14,6 +14,7 @@ CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
 CREATE COLLATION nocase (PROVIDER = icu, LOCALE = 'und-u-ks-level2', DETERMINISTIC = false);
 CREATE FUNCTION object_id(sName text) RETURNS oid LANGUAGE sql STABLE AS $$ SELECT to_regclass(sName)::oid $$;
 CREATE VIEW syscolumns AS SELECT attrelid AS id, attname::text COLLATE nocase AS name FROM pg_attribute WHERE attnum > 0 AND NOT attisdropped;
+CREATE VIEW sysobjects AS SELECT oid AS id, relname::text COLLATE nocase AS name FROM pg_class;
 
 -- ---------------------------------------------------------------------------------------------
 -- 157 License, 004 ClientLogin / ClientInfo / ClientValues / UserPwd / RecordID / DataTools
@@ -777,8 +778,8 @@ ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFA
 ALTER TABLE tdBaseNumberFormats ADD COLUMN IF NOT EXISTS NumberPrefix varchar(20);
 CREATE TABLE IF NOT EXISTS tdImpersonalAccounts (AccountID integer PRIMARY KEY, AccountNumber varchar(20), AccountDesc varchar(100),
   CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0);
-CREATE TABLE tdCostCenter (CostCenterID integer PRIMARY KEY, CostCenterNumber varchar(20));
-CREATE TABLE tdCostObjectives (CostObjectiveID integer PRIMARY KEY, CostObjectiveNumber varchar(20));
+CREATE TABLE tdCostCenter (CostCenterID integer PRIMARY KEY, CostCenterNumber varchar(20), CostCenterDesc varchar(100));
+CREATE TABLE tdCostObjectives (CostObjectiveID integer PRIMARY KEY, CostObjectiveNumber varchar(20), CostObjectiveDesc varchar(100));
 CREATE TABLE tdCostBookingSessions (SessionID serial PRIMARY KEY, SessionDesc varchar(255), CostType integer, UserName varchar(50),
   DivisionNr integer, BookingDate timestamp, BookingPeriod integer);
 CREATE TABLE tdCostBookingSessionPos (PosID serial PRIMARY KEY, SessionID integer, CostType integer, PosState integer NOT NULL DEFAULT 0,
@@ -2990,7 +2991,7 @@ INSERT INTO tsTempPPSScheduling (UserInitials, PPSJournalID, PPSOrderPosID, Time
   ('ADM', 77, 960102, 1, '2026-03-02 08:00', '2026-03-02 09:00', 3600),
   ('ADM', 77, 960102, 2, '2026-03-02 09:00', '2026-03-03 12:00', 97200);
 -- Purchase orders
-ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS CurrencyUnit varchar(10),
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS CurrencyUnit varchar(10),
   ADD COLUMN IF NOT EXISTS Taxation integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MinOrderValue numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderTypes (OrderType integer PRIMARY KEY, TypeDesc varchar(100), MenuPosition integer NOT NULL DEFAULT 0,
   Edition integer NOT NULL DEFAULT 0, WarehouseStock integer NOT NULL DEFAULT 0, IsBlanketOrder smallint NOT NULL DEFAULT 0,
@@ -3015,7 +3016,7 @@ CREATE TABLE IF NOT EXISTS tdPurchaseOrderPos (OrderPosID integer PRIMARY KEY, O
   CostObjective integer NOT NULL DEFAULT 0, CountDeliveryDateChange integer NOT NULL DEFAULT 0, DeliveryDateConfirmationText varchar(255),
   DeliveryRequestDate timestamp, PriceS numeric(19,4) NOT NULL DEFAULT 0, DiscountS numeric(19,4) NOT NULL DEFAULT 0,
   InternalTurnover numeric(19,4) NOT NULL DEFAULT 0, ProductGroup varchar(100), PurchaseAccountID integer NOT NULL DEFAULT 0, WarehouseID integer NOT NULL DEFAULT 0,
-  StockPosID integer NOT NULL DEFAULT 0);
+  StockPosID integer NOT NULL DEFAULT 0, ExpenseCode varchar(20), DeliveryDateConfirmed smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVar (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   BaseQuantity numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosRef (OrderPosID integer, ReferenceID integer NOT NULL DEFAULT 0, ReferenceType integer NOT NULL DEFAULT 0);
@@ -3048,7 +3049,7 @@ CREATE TABLE IF NOT EXISTS tdPurchaseProposals (ProposalID integer PRIMARY KEY, 
   BlanketOrderProductID integer NOT NULL DEFAULT 0, HasVariants smallint NOT NULL DEFAULT 0, Unit varchar(50), Price numeric(19,4) NOT NULL DEFAULT 0,
   CurrUnit varchar(10), Discount numeric(19,4) NOT NULL DEFAULT 0, PriceUnit numeric(19,4) NOT NULL DEFAULT 0, ProductPurchaseNumber varchar(100),
   ProductPurchaseName1 varchar(255), ProductPurchaseName2 varchar(255), ProductPosText text, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0,
-  BaseQuantityNeeded numeric(19,4) NOT NULL DEFAULT 0);
+  BaseQuantityNeeded numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, QuantityNeeded numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseProposalVariants (ProposalID integer, VariantID integer NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseProposalReferences (ProposalID integer, ReferenceType integer NOT NULL DEFAULT 0, ReferenceID integer NOT NULL DEFAULT 0);
 -- CreationDate is text: the proposal run writes it as a T-SQL date string in an INSERT ... SELECT
@@ -3080,8 +3081,8 @@ INSERT INTO tdBasicProductionResultPos (OrderPosID, ResultID, ProductID, Quantit
 INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc) VALUES (1, 'Bestellung'), (3, 'Lieferung') ON CONFLICT DO NOTHING;
 -- 128 PurchaseHistory SerialNumbers: the type initials its card shows for a purchase order
 ALTER TABLE tdPurchaseOrderTypes ADD COLUMN IF NOT EXISTS TypeInitials varchar(10);
-INSERT INTO tdSuppliers (SupplierID, SupplierNumber, Matchcode, CurrencyUnit, Taxation, MinOrderValue) VALUES
-  (9661, '70001', 'Stahlhandel', 'EUR', 96, 0), (9662, '70002', 'Kleinlieferant', 'EUR', 96, 500) ON CONFLICT DO NOTHING;
+INSERT INTO tdSuppliers (SupplierID, SupplierNumber, CurrencyUnit, Taxation, MinOrderValue) VALUES
+  (9661, '70001', 'EUR', 96, 0), (9662, '70002', 'EUR', 96, 500) ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, Taxation) VALUES (9651, 'P-9651', 'Welle', 'Stk', 96), (9652, 'P-9652', 'Baugruppe', 'Stk', 96),
   (9653, 'P-9653', 'Blech', 'kg', 96) ON CONFLICT DO NOTHING;
 INSERT INTO tdProductSuppliers (ProductID, SupplierID, Price, Discount) VALUES (9653, 9661, 4.5, 0) ON CONFLICT DO NOTHING;
@@ -3476,12 +3477,15 @@ CREATE TABLE IF NOT EXISTS tdStockReservationPosAssignIdents (ReservationPosAssi
 -- 119 blanket purchase orders: the agreement (its initial purchase order position per product) and
 -- its call-off lines; a call-off becomes an order of type 2 (PurchaseBlanket_OrderTypeOrder unset).
 CREATE TABLE IF NOT EXISTS tdBlanketPurchaseOrders (BlanketOrderID integer PRIMARY KEY, BlanketOrderNumber varchar(50), PurchaseOrderID integer NOT NULL DEFAULT 0,
-  OrderDateTo timestamp);
+  OrderDateTo timestamp, SupplierID integer NOT NULL DEFAULT 0, BlanketOrderDesc varchar(255), CreationDate timestamp, CreationUser varchar(50),
+  OrderDateFrom timestamp, BlanketOrderGroup varchar(50));
+CREATE TABLE IF NOT EXISTS tdBlanketPurchaseOrderGroups (BlanketOrderGroupName varchar(50) PRIMARY KEY, BlanketOrderGroupTree varchar(255),
+  BlanketOrderGroupDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdBlanketPurchaseOrderProducts (BlanketOrderProductID integer PRIMARY KEY, BlanketOrderID integer NOT NULL DEFAULT 0,
   ProductID integer NOT NULL DEFAULT 0, InitialPurchaseOrderPosID integer NOT NULL DEFAULT 0, UseNewPrice smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdBlanketPurchaseOrderProductPos (ProductPosID integer PRIMARY KEY, BlanketOrderProductID integer NOT NULL DEFAULT 0,
   BlanketOrderID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, DeliveryDate timestamp, MainPosID integer,
-  PurchaseOrderPosIDOrder integer, PurchaseOrderPosIDDelivery integer, ProductPosSource integer NOT NULL DEFAULT 0);
+  PurchaseOrderPosIDOrder integer, PurchaseOrderPosIDDelivery integer, ProductPosSource integer NOT NULL DEFAULT 0, TextDesc varchar(255));
 INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, IsBlanketOrder) VALUES (2, 'Abrufbestellung', 0), (4, 'Rahmenbestellung', -1) ON CONFLICT DO NOTHING;
 INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Taxation, CurrUnit) VALUES (9681, 'R-9681', 4, 9661, '70001', 96, 'EUR');
 INSERT INTO tdPurchaseOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, PosType, ProductID, ProductNumber, Quantity, BaseQuantity, Unit, BaseUnit, Price, TaxKey) VALUES
@@ -3504,6 +3508,12 @@ ALTER TABLE tdPurchaseOrders ADD COLUMN IF NOT EXISTS OrderState integer NOT NUL
 INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Matchcode, CurrUnit, OrderSum, OrderSumGross, OrderState) VALUES
   (12701, 'B-12701', 1, 9662, '70002', 'Kleinlieferant', 'EUR', 200, 238, 0) ON CONFLICT DO NOTHING;
 INSERT INTO tdPurchaseProposalOrders (BatchID, OrderID, CreationDate, UserName, OrderBatchID) VALUES (9671, 12701, '2026-03-02', 'ADM', 12701);
+-- 127 BasicProductionResults: the parts' descriptions in the installation's internal language (the code's default D).
+INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('InternalLanguage', 'D') ON CONFLICT DO NOTHING;
+-- 127 DispoInfoList: the names of the product planning types (what each row of tdProductPlanning plans).
+CREATE TABLE IF NOT EXISTS tdProductPlanningTypes (TypeID integer PRIMARY KEY, TypeName varchar(100));
+INSERT INTO tdProductPlanningTypes VALUES (0, 'Auftrag'), (1, 'Bestellung'), (2, 'Fertigungsauftrag'), (4, 'Reservierung'), (5, 'Manueller Bedarf'),
+  (6, 'Rahmenbestellung'), (7, 'Rahmenauftrag'), (8, 'Rahmenbestellung Abruf'), (9, 'eBay-Auktion') ON CONFLICT DO NOTHING;
 -- ---------------------------------------------------------------------------------------------
 -- QuickWins: 034 CRM.Devices (a new purchase order sets the supplier of its device), 095
 -- Employees (the save keeps the employee's resource time model), 099 MailTemplates (texts per
@@ -5236,7 +5246,7 @@ ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS ReferenceNumber varchar(50), AD
   ADD COLUMN IF NOT EXISTS TaxNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdZUGFeRDImport (OrderID integer, ZugferdInvoiceNumber varchar(100));
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PaymentConditions integer NOT NULL DEFAULT 0;
-INSERT INTO tdSuppliers (SupplierID, SupplierNumber, Matchcode, CurrencyUnit, Taxation) VALUES (9455, '70455', 'ZUGFeRD-Lieferant', 'EUR', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdSuppliers (SupplierID, SupplierNumber, CurrencyUnit, Taxation) VALUES (9455, '70455', 'EUR', 1) ON CONFLICT DO NOTHING;
 INSERT INTO tdBankDataS (BankDataID, SupplierID, BankIBAN) VALUES (9455, 9455, 'DE89 3704 0044 0532 0130 00') ON CONFLICT DO NOTHING;
 ALTER TABLE tdProductSuppliers ADD COLUMN IF NOT EXISTS SupplierProductNumber varchar(50);
 INSERT INTO tdProductSuppliers (ProductID, SupplierID, Price, Discount, SupplierProductNumber) VALUES (9471, 9455, 10, 0, 'P-9471') ON CONFLICT DO NOTHING;
@@ -5449,6 +5459,18 @@ CREATE TABLE IF NOT EXISTS tdPriceRequestJournal (RequestID integer PRIMARY KEY,
 CREATE TABLE IF NOT EXISTS tdExternalProductionOrderSessions (OrderID integer, StockSessionID integer);
 CREATE TABLE IF NOT EXISTS tdPPSOrderDeleteJournal (PPSOrderID integer PRIMARY KEY, PPSOrderNumber varchar(50), MainPPSOrderID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPPSOrderDeleteJournalPos (PPSOrderID integer, PPSOrderPosID integer);
+-- The invoice line list (PurchaseOrderPosFinacialList): the positions of the financial order types
+-- with their cost center, cost objective, tax key, expense code and account ('--' where a line has
+-- no tax key or expense code).
+CREATE TABLE IF NOT EXISTS tdExpenseCodesProd (ExpenseCode varchar(20) PRIMARY KEY, ExpenseCodeDesc varchar(100));
+CREATE OR REPLACE VIEW vwPurchaseOrderPosFinancialList AS SELECT po.OrderID, po.OrderNumber, po.SupplierNumber, po.SupplierGroup, po.BookingDate,
+  pop.OrderPosID, pop.PosNumber, pop.ProductID, pop.ProductNumber, pop.Name1, pop.Name2, pop.Quantity, pop.Unit, pop.Price, pop.PriceS, pop.DiscountS,
+  cc.CostCenterNumber AS CostCenter, pop.CostCenter AS CostCenterID, co.CostObjectiveNumber AS CostObjective, pop.CostObjective AS CostObjectiveID,
+  CASE WHEN pop.TaxKey = 0 THEN '--' ELSE pop.TaxKey::text END AS TaxKey, COALESCE(NULLIF(pop.ExpenseCode, ''), '--') AS Expensecode,
+  ia.AccountNumber, pop.PurchaseAccountID AS AccountID
+  FROM tdPurchaseOrderPos pop INNER JOIN tdPurchaseOrders po ON po.OrderID = pop.OrderID INNER JOIN tdPurchaseOrderTypes t ON t.OrderType = po.OrderType
+  LEFT JOIN tdCostCenter cc ON cc.CostCenterID = pop.CostCenter LEFT JOIN tdCostObjectives co ON co.CostObjectiveID = pop.CostObjective
+  LEFT JOIN tdImpersonalAccounts ia ON ia.AccountID = pop.PurchaseAccountID WHERE t.Fincancials <> 0;
 -- Issue 26's purchase orders in 2019: an order (type 2601, output state 1) to supplier 26001 with
 -- two positions, an invoice (type 2602, output state 4) from supplier 26002 with its tax row.
 INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput, Fincancials) VALUES (2601, 'Bestellung 26', 1, 0), (2602, 'Rechnung 26', 4, -1)
