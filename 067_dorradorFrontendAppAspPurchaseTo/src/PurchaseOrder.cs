@@ -320,7 +320,9 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         /// </summary>
         public static bool gbSetSupplier(ClientInfo oClientInfo, PurchaseOrder oOrder, int lSupplierID)
         {
-            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdSuppliers", "SupplierID=" + lSupplierID.ToString());
+            // The supplier's matchcode is that of its address.
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "s.*, a.Matchcode", "tdSuppliers s LEFT JOIN tdAddresses a ON a.AddressID=s.AddressID",
+                "s.SupplierID=" + lSupplierID.ToString());
             if (rs.EOF) return false;
             oOrder.oMember.set_Prop("SupplierID", lSupplierID);
             oOrder.oMember.set_Prop("SupplierNumber", rs.get_Item("SupplierNumber").sValue);
