@@ -3016,7 +3016,8 @@ CREATE TABLE IF NOT EXISTS tdPurchaseOrderPos (OrderPosID integer PRIMARY KEY, O
   CostObjective integer NOT NULL DEFAULT 0, CountDeliveryDateChange integer NOT NULL DEFAULT 0, DeliveryDateConfirmationText varchar(255),
   DeliveryRequestDate timestamp, PriceS numeric(19,4) NOT NULL DEFAULT 0, DiscountS numeric(19,4) NOT NULL DEFAULT 0,
   InternalTurnover numeric(19,4) NOT NULL DEFAULT 0, ProductGroup varchar(100), PurchaseAccountID integer NOT NULL DEFAULT 0, WarehouseID integer NOT NULL DEFAULT 0,
-  StockPosID integer NOT NULL DEFAULT 0, ExpenseCode varchar(20), DeliveryDateConfirmed smallint NOT NULL DEFAULT 0);
+  StockPosID integer NOT NULL DEFAULT 0, ExpenseCode varchar(20), DeliveryDateConfirmed smallint NOT NULL DEFAULT 0,
+  QuantityDecimals integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVar (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   BaseQuantity numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosRef (OrderPosID integer, ReferenceID integer NOT NULL DEFAULT 0, ReferenceType integer NOT NULL DEFAULT 0);

@@ -205,6 +205,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 sSql = sSql + "tdPurchaseOrderPos.Turnover, ";
                 sSql = sSql + "(tdPurchaseOrderMainPos.State1-tdPurchaseOrderMainPos.State2)*tdPurchaseOrderPos.InternalTurnover/tdPurchaseOrderPos.BaseQuantity" + sMultiplier + " AS TurnoverRem1, ";
                 sSql = sSql + "tdPurchaseOrders.CurrRate AS hiddenCurrRate, tdPurchaseOrders.BookingDate AS hiddenBookingDate";
+                // The fields the loop below reads from every row.
+                sSql = sSql + ", tdPurchaseOrderPos.BaseUnit AS hiddenBaseUnit, '' AS MainVariantsText, tdPurchaseOrders.OrderID AS HiddenOrderID, tdPurchaseOrderPos.OrderPosID AS HiddenOrderPosID";
                 sSql = sSql + " FROM tdPurchaseOrders, tdPurchaseOrderPos, tdPurchaseOrderMainPos WHERE (tdPurchaseOrderMainPos.InitialOrderID=tdPurchaseOrderPos.OrderID) AND (tdPurchaseOrderPos.MainPosID=tdPurchaseOrderMainPos.MainPositionID) AND (tdPurchaseOrders.OrderID=tdPurchaseOrderMainPos.InitialOrderID) AND " + msGetClause(oClientInfo, sParams);
             }
             sOrder = Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");

@@ -1,0 +1,104 @@
+using static TestSession;
+using dorrador.BusinessTasks.Base.DataReorg;
+using dorrador.BusinessTasks.Reporting.wfIRptInterface;
+using dorrador.Sys.Data;
+using Xunit;
+
+// Issue 26 (119, 127-130): the purchase report rows of tsReportingPage run as the report viewer
+// runs them, with the values their dialogs hand in. The purchase orders are made here in 2035
+// (IDs 2604xxx, suppliers 26401/26402) and removed again, so no other report reads them.
+public class ReportRows26PurchaseTests
+{
+    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRows26Tests.mrsRun(oClientInfo, sReport, sDialog);
+
+    const string Suppliers = "<txtSupplierFromExt>26401</txtSupplierFromExt><txtSupplierToExt>26402</txtSupplierToExt>";
+
+    static void mDelete(ClientInfo oClientInfo)
+    {
+        foreach (string s in new[] { "tdPurchaseOrderPos WHERE OrderID BETWEEN 2604050 AND 2604059", "tdPurchaseOrderMainPos WHERE MainPositionID BETWEEN 2604300 AND 2604309",
+            "tdPurchaseOrders WHERE OrderID BETWEEN 2604050 AND 2604059", "tdPurchaseOrderTypes WHERE OrderType=2604", "tdProjects WHERE ProjectID=2604061",
+            "tdSuppliers WHERE SupplierID IN (2604001, 2604002)", "tdAddresses WHERE AddressID IN (2604001, 2604002)", "tdProducts WHERE ProductID IN (2604011, 2604012)",
+            "tdCostCenter WHERE CostCenterID=2604071", "tdExpenseCodesProd WHERE ExpenseCode='EC264'",
+            "tdBlanketPurchaseOrderProductPos WHERE ProductPosID BETWEEN 2604400 AND 2604409", "tdBlanketPurchaseOrderProducts WHERE BlanketOrderProductID=2604401",
+            "tdBlanketPurchaseOrders WHERE BlanketOrderID=2604401" })
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
+    }
+
+    // Order O1 (B-26451, supplier 26401, project PR-264) with an open remainder of 6 of 10 due on
+    // 1.2.2035 (4 delivered, 1 invoiced) and 3 of 5 due on 1.3.; order O2 (B-26452, supplier 26402)
+    // with 2 of 2 open, its position booked on the project; a completed order O3 with an open
+    // position; delivery D1 of 4 of O1's first position, delivery D2 of O1's second, which invoice
+    // I1 has invoiced in full (with an invoice line without tax key or expense code).
+    static void mCreate(ClientInfo oClientInfo)
+    {
+        mDelete(oClientInfo);
+        foreach (string s in new[] {
+            "tdAddresses (AddressID, Matchcode, Name1) VALUES (2604001, 'H4 Lief A', 'H4 Lieferant A'), (2604002, 'H4 Lief B', 'H4 Lieferant B')",
+            "tdSuppliers (SupplierID, SupplierNumber, AddressID, SupplierGroup) VALUES (2604001, '26401', 2604001, 'L26'), (2604002, '26402', 2604002, 'L26')",
+            "tdProducts (ProductID, ProductNumber, Matchcode, Name1, BaseUnit) VALUES (2604011, 'P-26401', 'Rohr', 'Rohr', 'Stk'), (2604012, 'P-26402', 'Muffe', 'Muffe', 'Stk')",
+            "tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput) VALUES (2604, 'Wareneingang 264', 2)",
+            "tdProjects (ProjectID, ProjectNumber, Matchcode, DivisionNr) VALUES (2604061, 'PR-264', 'Projekt 264', 1)",
+            "tdCostCenter (CostCenterID, CostCenterNumber, CostCenterDesc) VALUES (2604071, 'KS-264', 'Werkstatt 264')",
+            "tdExpenseCodesProd (ExpenseCode, ExpenseCodeDesc) VALUES ('EC264', 'Material 264')",
+            "tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Matchcode, SupplierGroup, CurrUnit, DivisionNr, BookingDate, DeliveryDate, " +
+                "ProjectID, Completed, OrderSum, TaxSum, OrderSumGross) VALUES " +
+                "(2604051, 'B-26451', 2601, 2604001, '26401', 'H4 Lief A', 'L26', 'EUR', 1, '2035-01-10', '2035-02-01', 2604061, 0, 150, 28.5, 178.5), " +
+                "(2604052, 'B-26452', 2601, 2604002, '26402', 'H4 Lief B', 'L26', 'EUR', 1, '2035-01-12', '2035-01-20', 0, 0, 40, 7.6, 47.6), " +
+                "(2604053, 'B-26453', 2601, 2604002, '26402', 'H4 Lief B', 'L26', 'EUR', 1, '2035-01-13', '2035-01-20', 0, -1, 30, 5.7, 35.7), " +
+                "(2604054, 'W-26454', 2604, 2604001, '26401', 'H4 Lief A', 'L26', 'EUR', 1, '2035-01-20', '2035-01-20', 0, 0, 40, 7.6, 47.6), " +
+                "(2604055, 'W-26455', 2604, 2604001, '26401', 'H4 Lief A', 'L26', 'EUR', 1, '2035-01-21', '2035-01-21', 0, 0, 20, 3.8, 23.8), " +
+                "(2604056, 'R-26456', 2602, 2604001, '26401', 'H4 Lief A', 'L26', 'EUR', 1, '2035-01-25', '2035-01-25', 0, 0, 25, 3.8, 28.8)",
+            "tdPurchaseOrderMainPos (MainPositionID, InitialOrderID, State1, State2, State3) VALUES (2604301, 2604051, 10, 4, 1), (2604302, 2604051, 5, 2, 2), " +
+                "(2604303, 2604052, 2, 0, 0), (2604304, 2604053, 3, 0, 0)",
+            "tdPurchaseOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, ProductID, ProductNumber, Name1, Quantity, BaseQuantity, Unit, BaseUnit, Price, PriceS, " +
+                "InternalTurnover, DeliveryDate, MainPosID, ReferencePosID, ProjectID, TaxKey, CostCenter, ExpenseCode) VALUES " +
+                "(2604201, 2604051, 1, '1', 2604011, 'P-26401', 'Rohr', 10, 10, 'Stk', 'Stk', 10, 100, 100, '2035-02-01', 2604301, 0, 2604061, 1, 0, NULL), " +
+                "(2604202, 2604051, 2, '2', 2604012, 'P-26402', 'Muffe', 5, 5, 'Stk', 'Stk', 10, 50, 50, '2035-03-01', 2604302, 0, 2604061, 1, 0, NULL), " +
+                "(2604203, 2604052, 1, '1', 2604011, 'P-26401', 'Rohr', 2, 2, 'Stk', 'Stk', 20, 40, 40, '2035-01-20', 2604303, 0, 2604061, 1, 0, NULL), " +
+                "(2604207, 2604053, 1, '1', 2604011, 'P-26401', 'Rohr', 3, 3, 'Stk', 'Stk', 10, 30, 30, '2035-01-20', 2604304, 0, 0, 1, 0, NULL), " +
+                "(2604204, 2604054, 1, '1', 2604011, 'P-26401', 'Rohr', 4, 4, 'Stk', 'Stk', 10, 40, 40, '2035-01-20', 2604301, 2604201, 0, 1, 0, NULL), " +
+                "(2604206, 2604055, 1, '1', 2604012, 'P-26402', 'Muffe', 2, 2, 'Stk', 'Stk', 10, 20, 20, '2035-01-21', 2604302, 2604202, 0, 1, 0, NULL), " +
+                "(2604205, 2604056, 1, '1', 2604012, 'P-26402', 'Muffe', 2, 2, 'Stk', 'Stk', 10, 20, 20, '2035-01-25', 2604302, 2604206, 0, 1, 2604071, 'EC264'), " +
+                "(2604208, 2604056, 2, '2', 2604011, 'P-26401', 'Rohr', 1, 1, 'Stk', 'Stk', 5, 5, 5, '2035-01-25', 0, 0, 0, 0, 0, NULL)" })
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + s);
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdPurchaseOrderPos SET PosType=1 WHERE OrderID BETWEEN 2604050 AND 2604059");
+    }
+
+    // 129: delayed orders (remainder due by the date asked for), orders to be invoiced (delivered
+    // not invoiced, per order and per position), open orders, deliveries not yet invoiced (the one
+    // invoiced in full left out) and the orders of a project; a completed order shows in none.
+    [Fact]
+    public void PurchaseOrderListsShowTheOpenDelayedAndUninvoicedRemainders()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            var rs = mrsRun(oClientInfo, "DelayedOrders", Suppliers + "<cboOrder>OrderNumber</cboOrder><cboCurrency>EUR</cboCurrency><txtDeliveryDate>15.02.2035</txtDeliveryDate>");
+            Assert.Equal(new[] { "2604051", "2604052" }, gasColumn(rs, "rptGroupOrderID"));
+            Assert.Equal(new[] { "6", "2" }, gasColumn(rs, "QuantityRem1"));
+            Assert.Equal(new[] { "60", "40" }, gasColumn(rs, "TurnoverRem1"));
+
+            rs = mrsRun(oClientInfo, "ChargeableOrders", Suppliers + "<cboPrintMode>1</cboPrintMode><cboOrder>OrderNumber</cboOrder><cboCurrency>EUR</cboCurrency>");
+            Assert.Equal(new[] { "B-26451" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "30" }, gasColumn(rs, "Remainder2"));
+            rs = mrsRun(oClientInfo, "ChargeableOrders", Suppliers + "<cboPrintMode>2</cboPrintMode><cboOrder>DeliveryDate</cboOrder><cboCurrency>EUR</cboCurrency>");
+            Assert.Equal(new[] { "P-26401" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "3" }, gasColumn(rs, "QuantityRem2"));
+
+            rs = mrsRun(oClientInfo, "OpenOffers", Suppliers + "<cboPrintMode>2</cboPrintMode><cboOrder>PosDeliveryDate</cboOrder>");
+            Assert.Equal(new[] { "2604052", "2604051", "2604051" }, gasColumn(rs, "rptGroupOrderID"));
+            Assert.Equal(new[] { "P-26401", "P-26401", "P-26402" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(2, mrsRun(oClientInfo, "OpenOffers", Suppliers + "<cboPrintMode>1</cboPrintMode><cboOrder>OrderNumber</cboOrder>").RecordCount);
+
+            rs = mrsRun(oClientInfo, "NotInvoicedDeliveries", Suppliers + "<cboPrintMode>2</cboPrintMode><cboOrder>OrderNumber</cboOrder><cboCurrency>EUR</cboCurrency>");
+            Assert.Equal(new[] { "2604054" }, gasColumn(rs, "rptGroupOrderID"));
+            Assert.Equal(new[] { "3" }, gasColumn(rs, "QuantityRem2"));
+
+            rs = mrsRun(oClientInfo, "ProjectOrders", Suppliers + "<cboOrder>po.OrderNumber</cboOrder><cboOrderType>2</cboOrderType>");
+            Assert.Equal(new[] { "B-26451", "B-26452" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "150", "40" }, gasColumn(rs, "ProjectValue"));
+        }
+        finally { mDelete(oClientInfo); }
+    }
+}
