@@ -101,4 +101,43 @@ public class ReportRows26PurchaseTests
         }
         finally { mDelete(oClientInfo); }
     }
+
+    // 129 invoice line list (the view of the financial order types' positions): the lines of the
+    // suppliers' invoices by tax key, expense code and cost center, each group titled by its
+    // key's text ("--" for lines without one) and summed in its footer.
+    [Fact]
+    public void InvoiceLineListGroupsTheLinesByTaxKeyExpenseCodeAndCostCenter()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            IRptInterface oRpt = goReport(oClientInfo, "PurchaseOrderPosFinacialList");
+            string msGroup(string sView, string sValue, string sPart) => sPart == "Title"
+                ? oRpt.gsGetRptInfoString(oClientInfo, "<DlgParams>" + Suppliers + "<cboReportView>" + sView + "</cboReportView><RptGroupValue>" + sValue +
+                    "</RptGroupValue></DlgParams>", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
+                : string.Join("|", System.Linq.Enumerable.Select(System.Linq.Enumerable.Cast<clsRptFooterItem>(oRpt.goGetRptGroupFooter(oClientInfo, "<DlgParams>" +
+                    Suppliers + "<cboReportView>" + sView + "</cboReportView></DlgParams>", sValue).gcolGetItems()), o => o.sDesc));
+
+            var rs = mrsRun(oClientInfo, "PurchaseOrderPosFinacialList", Suppliers + "<cboReportView>TaxKey</cboReportView><cboOrder>PosNumber</cboOrder>");
+            Assert.Equal(new[] { "R-26456", "R-26456" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "5", "20" }, gasColumn(rs, "TotalPrice"));
+            Assert.Equal(new[] { "--", "1" }, gasColumn(rs, "RptGroupValue"));
+            Assert.Equal(new[] { "--", "EC264" }, gasColumn(rs, "Expensecode"));
+            Assert.Equal(new[] { "", "KS-264" }, gasColumn(rs, "CostCenter"));
+            Assert.Equal("1: USt 19%", msGroup("TaxKey", "1", "Title"));
+            Assert.Equal("Ohne Steuerschlüssel", msGroup("TaxKey", "--", "Title"));
+            Assert.Contains("|20,00|", msGroup("TaxKey", "1", "Footer"));
+            Assert.Contains("|5,00|", msGroup("TaxKey", "--", "Footer"));
+
+            rs = mrsRun(oClientInfo, "PurchaseOrderPosFinacialList", Suppliers + "<cboReportView>Expensecode</cboReportView><cboOrder>ProductNumber</cboOrder>");
+            Assert.Equal(new[] { "2", "1" }, gasColumn(rs, "PosNumber"));
+            Assert.Equal("EC264: Material 264", msGroup("Expensecode", "EC264", "Title"));
+            rs = mrsRun(oClientInfo, "PurchaseOrderPosFinacialList", Suppliers + "<cboReportView>CostCenter</cboReportView><cboOrder>PosNumber</cboOrder>");
+            Assert.Equal(new[] { "0", "2604071" }, gasColumn(rs, "RptGroupValue"));
+            Assert.Equal("KS-264: Werkstatt 264", msGroup("CostCenter", "2604071", "Title"));
+            Assert.Contains("|20,00|", msGroup("CostCenter", "2604071", "Footer"));
+        }
+        finally { mDelete(oClientInfo); }
+    }
 }
