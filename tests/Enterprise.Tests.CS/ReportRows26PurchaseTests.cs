@@ -140,4 +140,49 @@ public class ReportRows26PurchaseTests
         }
         finally { mDelete(oClientInfo); }
     }
+
+    // 130 purchase statistics of 2019 (db/schema.sql's issue-26 details, their totals rebuilt by
+    // 016's reorganisation): per period of a product, product group, supplier group, supplier and
+    // division, per supplier group, and each cross of supplier, supplier group, product and
+    // product group for the one asked for.
+    [Fact]
+    public void PurchaseStatisticsCrossSuppliersProductsGroupsAndPeriods()
+    {
+        var oClientInfo = goSession();
+        Assert.True(ReorgStat.gbReorgPurchaseStat(oClientInfo, 2019001, true, true, false), oClientInfo.oErrors.sErrText());
+        const string sYear = "<cboCompareValues>0</cboCompareValues><cboCompareMode>0</cboCompareMode><cboYear>2019</cboYear><cboPeriodFrom>2019001</cboPeriodFrom>" +
+            "<cboPeriodTo>2019012</cboPeriodTo><cboCurrency>EUR</cboCurrency>";
+        string msFirst(string sReport, string sDialog)
+        {
+            var rs = mrsRun(oClientInfo, sReport, sYear + sDialog);
+            Assert.Equal(12, rs.RecordCount);
+            rs.MoveFirst(); string s = rs["SumQuantity"].sValue + "/" + rs["SumTurnover"].sValue;
+            rs.MoveNext(); return s + " " + rs["SumQuantity"].sValue + "/" + rs["SumTurnover"].sValue;
+        }
+        Assert.Equal("5/56 /", msFirst("PurchaseTurnoverProdPer", "<txtProduct>2600011</txtProduct>"));
+        Assert.Equal("5/56 1/50", msFirst("TurnoverProGrPer", "<cboProductGroup>G26</cboProductGroup>"));
+        Assert.Equal("5/56 1/50", msFirst("TurnoverSuppGrPer", "<cboSupplierGroup>L26</cboSupplierGroup>"));
+        Assert.Equal("2/20 1/50", msFirst("TurnoverSuppPer", "<txtSupplier>2600001</txtSupplier>"));
+        Assert.Equal("5/56 1/50", msFirst("PurchaseTurnoverDivPer", "<txtDivision>1</txtDivision>"));
+        var rs = mrsRun(oClientInfo, "TurnoverSuppGr", sYear + "<cboOrder>p.SupplierGroupName</cboOrder>");
+        Assert.Equal(new[] { "L26" }, gasColumn(rs, "SupplierGroupName"));
+        Assert.Equal(new[] { "106" }, gasColumn(rs, "SumTurnover"));
+
+        rs = mrsRun(oClientInfo, "TurnoverProGrSupp", sYear + "<cboProductGroup>G26</cboProductGroup>");
+        Assert.Equal(new[] { "2600001", "2600002" }, gasColumn(rs, "EntitySuppliers"));
+        Assert.Equal(new[] { "70", "36" }, gasColumn(rs, "SumTurnover"));
+        rs = mrsRun(oClientInfo, "TurnoverProdSupp", sYear + "<txtProduct>2600011</txtProduct>");
+        Assert.Equal(new[] { "2600001", "2600002" }, gasColumn(rs, "EntitySuppliers"));
+        Assert.Equal(new[] { "2", "3" }, gasColumn(rs, "SumQuantity"));
+        rs = mrsRun(oClientInfo, "TurnoverSuppProd", sYear + "<txtSupplier>2600001</txtSupplier>");
+        Assert.Equal(new[] { "P-26011", "P-26012" }, gasColumn(rs, "Artikelnummer"));
+        Assert.Equal(new[] { "20", "50" }, gasColumn(rs, "SumTurnover"));
+        rs = mrsRun(oClientInfo, "TurnoverSuppGrPro", sYear + "<cboSupplierGroup>L26</cboSupplierGroup>");
+        Assert.Equal(new[] { "2600011", "2600012" }, gasColumn(rs, "EntityProducts"));
+        Assert.Equal(new[] { "56", "50" }, gasColumn(rs, "SumTurnover"));
+        Assert.Equal(new[] { "106" }, gasColumn(mrsRun(oClientInfo, "TurnoverProGrSuppGr", sYear + "<cboProductGroup>G26</cboProductGroup>"), "SumTurnover"));
+        Assert.Equal(new[] { "56" }, gasColumn(mrsRun(oClientInfo, "TurnoverProdSuppGr", sYear + "<txtProduct>2600011</txtProduct>"), "SumTurnover"));
+        Assert.Equal(new[] { "106" }, gasColumn(mrsRun(oClientInfo, "TurnoverSuppGrProGr", sYear + "<cboSupplierGroup>L26</cboSupplierGroup>"), "SumTurnover"));
+        Assert.Equal(new[] { "70" }, gasColumn(mrsRun(oClientInfo, "TurnoverSuppProdGr", sYear + "<txtSupplier>2600001</txtSupplier>"), "SumTurnover"));
+    }
 }
