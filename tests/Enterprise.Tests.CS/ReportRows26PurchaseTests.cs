@@ -185,4 +185,44 @@ public class ReportRows26PurchaseTests
         Assert.Equal(new[] { "106" }, gasColumn(mrsRun(oClientInfo, "TurnoverSuppGrProGr", sYear + "<cboSupplierGroup>L26</cboSupplierGroup>"), "SumTurnover"));
         Assert.Equal(new[] { "70" }, gasColumn(mrsRun(oClientInfo, "TurnoverSuppProdGr", sYear + "<txtSupplier>2600001</txtSupplier>"), "SumTurnover"));
     }
+
+    // 119 blanket purchase orders: the schedule of one agreement (a line called off by order
+    // B-26452, one still planned with its remark) and the open agreements of a supplier with the
+    // quantity not yet called off.
+    [Fact]
+    public void BlanketPurchaseOrderShowsItsScheduleAndWhatIsStillOpen()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            foreach (string s in new[] {
+                "tdBlanketPurchaseOrders (BlanketOrderID, BlanketOrderNumber, SupplierID, PurchaseOrderID, OrderDateFrom, OrderDateTo) VALUES " +
+                    "(2604401, 'RB-264', 2604001, 2604051, '2035-01-01', '2035-12-31')",
+                "tdBlanketPurchaseOrderProducts (BlanketOrderProductID, BlanketOrderID, ProductID, InitialPurchaseOrderPosID) VALUES (2604401, 2604401, 2604011, 2604201)",
+                "tdBlanketPurchaseOrderProductPos (ProductPosID, BlanketOrderProductID, BlanketOrderID, Quantity, DeliveryDate, MainPosID, PurchaseOrderPosIDOrder, TextDesc) VALUES " +
+                    "(2604401, 2604401, 2604401, 4, '2035-02-01', 2604303, 2604203, NULL), (2604402, 2604401, 2604401, 6, '2035-03-01', NULL, NULL, 'Rest')" })
+                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + s);
+            var rs = mrsRun(oClientInfo, "PurchaseBlanketOrder", "<txtBlanketOrderID>2604401</txtBlanketOrderID>");
+            var asQuantity = new System.Collections.Generic.List<string>();
+            for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) asQuantity.Add(rs[2].sValue);
+            Assert.Equal(new[] { "2", "6" }, asQuantity);
+            Assert.Equal(new[] { "", "Rest" }, gasColumn(rs, "TextDesc"));
+            Assert.Equal(new[] { "B-26452", "" }, gasColumn(rs, "OrderNumber"));
+            IRptInterface oRpt = goReport(oClientInfo, "PurchaseBlanketOrder");
+            Assert.Equal("P-26401, Rohr, 10 Stk", oRpt.gsGetRptInfoString(oClientInfo, "<DlgParams><RptGroupValue>2604401</RptGroupValue></DlgParams>",
+                dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle));
+
+            rs = mrsRun(oClientInfo, "PurchaseOpenBlanketOrders", "<txtSupplierFromExt>26401</txtSupplierFromExt><txtSupplierToExt>26401</txtSupplierToExt>");
+            Assert.Equal(new[] { "P-26401" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "2" }, gasColumn(rs, "State1"));
+            Assert.Equal(new[] { "8" }, gasColumn(rs, "OpenState1"));
+            // Without an agreement chosen the schedule is empty and asks for one.
+            string sInfo = "";
+            Assert.Equal(0, oRpt.glGetRptPageCount(oClientInfo, "<DlgParams></DlgParams>", ref sInfo));
+            Assert.Equal("Bitte wählen Sie einen Rahmenauftrag aus!", oRpt.gsGetRptInfoString(oClientInfo, "<DlgParams></DlgParams>",
+                dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoNoData));
+        }
+        finally { mDelete(oClientInfo); }
+    }
 }
