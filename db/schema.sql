@@ -3511,6 +3511,9 @@ INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, Suppl
 INSERT INTO tdPurchaseProposalOrders (BatchID, OrderID, CreationDate, UserName, OrderBatchID) VALUES (9671, 12701, '2026-03-02', 'ADM', 12701);
 -- 127 BasicProductionResults: the parts' descriptions in the installation's internal language (the code's default D).
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('InternalLanguage', 'D') ON CONFLICT DO NOTHING;
+-- 127 DispoInfoList by calendar week: the database's function giving a date's ISO year and week (yyyyww).
+CREATE OR REPLACE FUNCTION fnISOweek(dtDate timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS
+  $$ SELECT (EXTRACT(ISOYEAR FROM dtDate) * 100 + EXTRACT(WEEK FROM dtDate))::integer $$;
 -- 127 DispoInfoList: the names of the product planning types (what each row of tdProductPlanning plans).
 CREATE TABLE IF NOT EXISTS tdProductPlanningTypes (TypeID integer PRIMARY KEY, TypeName varchar(100));
 INSERT INTO tdProductPlanningTypes VALUES (0, 'Auftrag'), (1, 'Bestellung'), (2, 'Fertigungsauftrag'), (4, 'Reservierung'), (5, 'Manueller Bedarf'),

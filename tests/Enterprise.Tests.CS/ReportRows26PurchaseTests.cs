@@ -20,7 +20,8 @@ public class ReportRows26PurchaseTests
             "tdSuppliers WHERE SupplierID IN (2604001, 2604002)", "tdAddresses WHERE AddressID IN (2604001, 2604002)", "tdProducts WHERE ProductID IN (2604011, 2604012)",
             "tdCostCenter WHERE CostCenterID=2604071", "tdExpenseCodesProd WHERE ExpenseCode='EC264'",
             "tdBlanketPurchaseOrderProductPos WHERE ProductPosID BETWEEN 2604400 AND 2604409", "tdBlanketPurchaseOrderProducts WHERE BlanketOrderProductID=2604401",
-            "tdBlanketPurchaseOrders WHERE BlanketOrderID=2604401" })
+            "tdBlanketPurchaseOrders WHERE BlanketOrderID=2604401", "tdProductPlanning WHERE PlanningID BETWEEN 2604500 AND 2604509",
+            "tdPurchaseProposals WHERE BatchID=2604601", "tdPurchaseProposalBatches WHERE BatchID=2604601", "tdProductDesc WHERE ProductID=26500002 AND Language='D'" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
     }
 
@@ -222,6 +223,49 @@ public class ReportRows26PurchaseTests
             Assert.Equal(0, oRpt.glGetRptPageCount(oClientInfo, "<DlgParams></DlgParams>", ref sInfo));
             Assert.Equal("Bitte wählen Sie einen Rahmenauftrag aus!", oRpt.gsGetRptInfoString(oClientInfo, "<DlgParams></DlgParams>",
                 dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoNoData));
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    // 127 dispo reports: the planned movements of a product with the running stock (one row a
+    // movement, summed per day or per calendar week, with the order they come from), a dispo
+    // batch's proposals with their discounted value, and a production result's parts with their
+    // description in the internal language.
+    [Fact]
+    public void DispoListsShowPlannedMovementsProposalsAndProductionResults()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            foreach (string s in new[] {
+                "tdProductPlanning (PlanningID, OrderPosID, PlanningType, DivisionNr, ProductID, DeliveryDate, Quantity) VALUES " +
+                    "(2604501, 2604201, 1, 1, 2604011, '2035-02-01', -10), (2604502, 0, 0, 1, 2604011, '2035-02-10', 4), (2604503, 0, 0, 1, 2604011, '2035-02-10', 3)",
+                "tdPurchaseProposalBatches (BatchID, BatchDesc, BatchType, UserName, CreationDate) VALUES (2604601, 'Dispo 264', 1, 'ADM', '2035-01-05')",
+                "tdPurchaseProposals (ProposalID, BatchID, SupplierID, ProductID, DeliveryDate, Quantity, Unit, Price, PriceUnit, Discount, CurrUnit) VALUES " +
+                    "(2604601, 2604601, 2604001, 2604011, '2035-02-01', 10, 'Stk', 10, 1, 10, 'EUR'), (2604602, 2604601, 2604002, 2604012, '2035-02-01', 5, 'Stk', 4, 0, 0, 'EUR')",
+                "tdProductDesc (ProductID, Language, DescriptionText) VALUES (26500002, 'D', 'Eichenplatte')" })
+                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + s);
+            const string sProduct = "<txtProductFromExt>P-26401</txtProductFromExt><txtProductToExt>P-26401</txtProductToExt>";
+            var rs = mrsRun(oClientInfo, "DispoInfoList", sProduct + "<cboDetails>-1</cboDetails>");
+            Assert.Equal(new[] { "10", "-4", "-3" }, gasColumn(rs, "Quantity"));
+            Assert.Equal(new[] { "10", "6", "3" }, gasColumn(rs, "StockTemp"));
+            Assert.Equal(new[] { "Bestellung", "Auftrag", "Auftrag" }, gasColumn(rs, "TypeName"));
+            Assert.Equal(new[] { "B-26451", "", "" }, gasColumn(rs, "OrderNumber"));
+            rs = mrsRun(oClientInfo, "DispoInfoList", sProduct + "<cboDetails>2</cboDetails>");
+            Assert.Equal(new[] { "10", "-7" }, gasColumn(rs, "Quantity"));
+            Assert.Equal(new[] { "10", "3" }, gasColumn(rs, "StockTemp"));
+            Assert.Equal(new[] { "2035/05", "2035/06" }, gasColumn(mrsRun(oClientInfo, "DispoInfoList", sProduct + "<cboDetails>3</cboDetails>"), "DeliveryWeek"));
+
+            rs = mrsRun(oClientInfo, "DispoBatch", "<txtDispositionBatch>2604601</txtDispositionBatch><cboOrder>P.ProductNumber</cboOrder>");
+            Assert.Equal(new[] { "P-26401", "P-26402" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "H4 Lief A", "H4 Lief B" }, gasColumn(rs, "matchcodesup"));
+            Assert.Equal(new[] { "90", "20" }, gasColumn(rs, "wfSum"));
+
+            rs = mrsRun(oClientInfo, "BasicProductionResults", "<txtResultID>26500001</txtResultID>");
+            Assert.Equal(new[] { "P-26b2", "P-26b3" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "4", "16" }, gasColumn(rs, "Quantity"));
+            Assert.Equal(new[] { "Eichenplatte", "" }, gasColumn(rs, "DescriptionText"));
         }
         finally { mDelete(oClientInfo); }
     }
