@@ -114,11 +114,11 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             // ignored instead of failing.
             if (DataTypeFunctions.gbDate(dateFrom))
             {
-                clauseFields = DataTools.gsClauseAnd(clauseFields, "BookingDate>=" + DataTools.gsDate2Sql(dateFrom));
+                clauseFields = DataTools.gsClauseAnd(clauseFields, "po.BookingDate>=" + DataTools.gsDate2Sql(dateFrom));
             }
             if (DataTypeFunctions.gbDate(corresponding))
             {
-                clauseFields = DataTools.gsClauseAnd(clauseFields, "BookingDate<=" + DataTools.gsDate2Sql(corresponding));
+                clauseFields = DataTools.gsClauseAnd(clauseFields, "po.BookingDate<=" + DataTools.gsDate2Sql(corresponding));
             }
             str = XmlFunctions.gsGetXMLText(sParams, "cboOrderState", "");
             // -1 means all order states; any other value is converted to an integer before it is

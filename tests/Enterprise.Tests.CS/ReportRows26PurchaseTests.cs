@@ -15,8 +15,8 @@ public class ReportRows26PurchaseTests
 
     static void mDelete(ClientInfo oClientInfo)
     {
-        foreach (string s in new[] { "tdPurchaseOrderPos WHERE OrderID BETWEEN 2604050 AND 2604059", "tdPurchaseOrderMainPos WHERE MainPositionID BETWEEN 2604300 AND 2604309",
-            "tdPurchaseOrders WHERE OrderID BETWEEN 2604050 AND 2604059", "tdPurchaseOrderTypes WHERE OrderType=2604", "tdProjects WHERE ProjectID=2604061",
+        foreach (string s in new[] { "tdPurchaseOrderPos WHERE OrderID BETWEEN 2604050 AND 2604059", "tdPurchaseOrderTaxes WHERE OrderID BETWEEN 2604050 AND 2604059", "tdPurchaseOrderMainPos WHERE MainPositionID BETWEEN 2604300 AND 2604309",
+            "tdPurchaseOrders WHERE OrderID BETWEEN 2604050 AND 2604059", "tdPurchaseOrderTypes WHERE OrderType IN (2604, 2605)", "tdProjects WHERE ProjectID=2604061",
             "tdSuppliers WHERE SupplierID IN (2604001, 2604002)", "tdAddresses WHERE AddressID IN (2604001, 2604002)", "tdProducts WHERE ProductID IN (2604011, 2604012)",
             "tdCostCenter WHERE CostCenterID=2604071", "tdExpenseCodesProd WHERE ExpenseCode='EC264'",
             "tdBlanketPurchaseOrderProductPos WHERE ProductPosID BETWEEN 2604400 AND 2604409", "tdBlanketPurchaseOrderProducts WHERE BlanketOrderProductID=2604401",
@@ -29,7 +29,8 @@ public class ReportRows26PurchaseTests
     // 1.2.2035 (4 delivered, 1 invoiced) and 3 of 5 due on 1.3.; order O2 (B-26452, supplier 26402)
     // with 2 of 2 open, its position booked on the project; a completed order O3 with an open
     // position; delivery D1 of 4 of O1's first position, delivery D2 of O1's second, which invoice
-    // I1 has invoiced in full (with an invoice line without tax key or expense code).
+    // I1 (R-26456, printed) has invoiced in full (with an invoice line without tax key or expense
+    // code); invoice I2 (R-26457) is not printed yet.
     static void mCreate(ClientInfo oClientInfo)
     {
         mDelete(oClientInfo);
@@ -37,7 +38,7 @@ public class ReportRows26PurchaseTests
             "tdAddresses (AddressID, Matchcode, Name1) VALUES (2604001, 'H4 Lief A', 'H4 Lieferant A'), (2604002, 'H4 Lief B', 'H4 Lieferant B')",
             "tdSuppliers (SupplierID, SupplierNumber, AddressID, SupplierGroup) VALUES (2604001, '26401', 2604001, 'L26'), (2604002, '26402', 2604002, 'L26')",
             "tdProducts (ProductID, ProductNumber, Matchcode, Name1, BaseUnit) VALUES (2604011, 'P-26401', 'Rohr', 'Rohr', 'Stk'), (2604012, 'P-26402', 'Muffe', 'Muffe', 'Stk')",
-            "tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput) VALUES (2604, 'Wareneingang 264', 2)",
+            "tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput, Fincancials, NumberRange) VALUES (2604, 'Wareneingang 264', 2, 0, NULL), (2605, 'Rechnung 264', 4, -1, 'ER264')",
             "tdProjects (ProjectID, ProjectNumber, Matchcode, DivisionNr) VALUES (2604061, 'PR-264', 'Projekt 264', 1)",
             "tdCostCenter (CostCenterID, CostCenterNumber, CostCenterDesc) VALUES (2604071, 'KS-264', 'Werkstatt 264')",
             "tdExpenseCodesProd (ExpenseCode, ExpenseCodeDesc) VALUES ('EC264', 'Material 264')",
@@ -48,7 +49,8 @@ public class ReportRows26PurchaseTests
                 "(2604053, 'B-26453', 2601, 2604002, '26402', 'H4 Lief B', 'L26', 'EUR', 1, '2035-01-13', '2035-01-20', 0, -1, 30, 5.7, 35.7), " +
                 "(2604054, 'W-26454', 2604, 2604001, '26401', 'H4 Lief A', 'L26', 'EUR', 1, '2035-01-20', '2035-01-20', 0, 0, 40, 7.6, 47.6), " +
                 "(2604055, 'W-26455', 2604, 2604001, '26401', 'H4 Lief A', 'L26', 'EUR', 1, '2035-01-21', '2035-01-21', 0, 0, 20, 3.8, 23.8), " +
-                "(2604056, 'R-26456', 2602, 2604001, '26401', 'H4 Lief A', 'L26', 'EUR', 1, '2035-01-25', '2035-01-25', 0, 0, 25, 3.8, 28.8)",
+                "(2604056, 'R-26456', 2605, 2604001, '26401', 'H4 Lief A', 'L26', 'EUR', 1, '2035-01-25', '2035-01-25', 0, 0, 25, 3.8, 28.8), " +
+                "(2604057, 'R-26457', 2605, 2604002, '26402', 'H4 Lief B', 'L26', 'EUR', 1, '2035-01-26', '2035-01-26', 0, 0, 10, 1.9, 11.9)",
             "tdPurchaseOrderMainPos (MainPositionID, InitialOrderID, State1, State2, State3) VALUES (2604301, 2604051, 10, 4, 1), (2604302, 2604051, 5, 2, 2), " +
                 "(2604303, 2604052, 2, 0, 0), (2604304, 2604053, 3, 0, 0)",
             "tdPurchaseOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, ProductID, ProductNumber, Name1, Quantity, BaseQuantity, Unit, BaseUnit, Price, PriceS, " +
@@ -63,6 +65,8 @@ public class ReportRows26PurchaseTests
                 "(2604208, 2604056, 2, '2', 2604011, 'P-26401', 'Rohr', 1, 1, 'Stk', 'Stk', 5, 5, 5, '2035-01-25', 0, 0, 0, 0, 0, NULL)" })
             DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + s);
         DataMethods2.glDBExecute(oClientInfo, "UPDATE tdPurchaseOrderPos SET PosType=1 WHERE OrderID BETWEEN 2604050 AND 2604059");
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdPurchaseOrders SET BookingPeriod=2035001, OrderState=CASE OrderID WHEN 2604056 THEN 3 WHEN 2604057 THEN 1 ELSE 0 END WHERE OrderID BETWEEN 2604050 AND 2604059");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPurchaseOrderTaxes (OrderID, TaxKey, TaxRate, TaxBase, TaxValue) VALUES (2604056, '1', 19, 20, 3.8), (2604056, '0', 0, 5, 0), (2604057, '1', 19, 10, 1.9)");
     }
 
     // 129: delayed orders (remainder due by the date asked for), orders to be invoiced (delivered
@@ -266,6 +270,42 @@ public class ReportRows26PurchaseTests
             Assert.Equal(new[] { "P-26b2", "P-26b3" }, gasColumn(rs, "ProductNumber"));
             Assert.Equal(new[] { "4", "16" }, gasColumn(rs, "Quantity"));
             Assert.Equal(new[] { "Eichenplatte", "" }, gasColumn(rs, "DescriptionText"));
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    // 129 journals: the goods receipts of the year (with the receipts still without invoice), the
+    // invoice book (final: up to the first invoice not yet printed; info: all with their state),
+    // the states of the financial documents and the documents still in process.
+    [Fact]
+    public void PurchaseJournalsListReceiptsInvoicesAndStates()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            const string sYear = "<txtBookingDateFrom>01.01.2035</txtBookingDateFrom><txtBookingDateTo>31.12.2035</txtBookingDateTo><cboCurrency>EUR</cboCurrency>";
+            var rs = mrsRun(oClientInfo, "DeliveryJournal", sYear);
+            Assert.Equal(new[] { "W-26454", "W-26455" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "40", "20" }, gasColumn(rs, "OrderSum"));
+            Assert.Equal(new[] { "47,6", "23,8" }, gasColumn(rs, "OrderSumGross"));
+            Assert.Equal(new[] { "W-26454", "W-26455" }, gasColumn(mrsRun(oClientInfo, "DeliveryJournalBill", sYear), "OrderNumber"));
+
+            rs = mrsRun(oClientInfo, "InvoiceJournalFinal", "<cboYear>2035</cboYear><cboNumberRange>ER264</cboNumberRange>");
+            Assert.Equal(new[] { "R-26456", "" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "20", "5" }, gasColumn(rs, "TaxBase"));
+            Assert.Equal(new[] { "3,8", "0" }, gasColumn(rs, "TaxValue"));
+            rs = mrsRun(oClientInfo, "InvoiceJournalInfo", "<cboYear>2035</cboYear><cboNumberRange>ER264</cboNumberRange>");
+            Assert.Equal(new[] { "R-26456", "", "R-26457" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "OK", "", "" }, gasColumn(rs, "State"));
+            Assert.Equal(new[] { "23,8", "5", "11,9" }, gasColumn(rs, "SumGross"));
+
+            const string sDates = "<txtDateFrom>01.01.2035</txtDateFrom><txtDateTo>31.12.2035</txtDateTo>";
+            rs = mrsRun(oClientInfo, "OrderStates", sDates + "<cboOrderState>-1</cboOrderState><cboAccountingState>-2</cboAccountingState>");
+            Assert.Equal(new[] { "R-26456", "R-26457" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "R-26457" }, gasColumn(mrsRun(oClientInfo, "OrderStates", sDates + "<cboOrderState>1</cboOrderState><cboAccountingState>-1</cboAccountingState>"), "OrderNumber"));
+            rs = mrsRun(oClientInfo, "PuOrdersInterim", sDates + "<cboOrder>OrderNumber</cboOrder>");
+            Assert.Equal(new[] { "B-26451", "B-26452", "B-26453", "W-26454", "W-26455" }, gasColumn(rs, "OrderNumber"));
         }
         finally { mDelete(oClientInfo); }
     }
