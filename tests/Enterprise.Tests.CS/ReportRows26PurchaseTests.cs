@@ -15,10 +15,10 @@ public class ReportRows26PurchaseTests
 
     static void mDelete(ClientInfo oClientInfo)
     {
-        foreach (string s in new[] { "tdPurchaseOrderPos WHERE OrderID BETWEEN 2604050 AND 2604059", "tdPurchaseOrderTaxes WHERE OrderID BETWEEN 2604050 AND 2604059", "tdPurchaseOrderMainPos WHERE MainPositionID BETWEEN 2604300 AND 2604309",
-            "tdPurchaseOrders WHERE OrderID BETWEEN 2604050 AND 2604059", "tdPurchaseOrderTypes WHERE OrderType IN (2604, 2605)", "tdProjects WHERE ProjectID=2604061",
+        foreach (string s in new[] { "tdPurchaseOrderPos WHERE OrderID BETWEEN 2604050 AND 2604069", "tdPurchaseOrderTaxes WHERE OrderID BETWEEN 2604050 AND 2604069", "tdPurchaseOrderMainPos WHERE MainPositionID BETWEEN 2604300 AND 2604309",
+            "tdPurchaseOrders WHERE OrderID BETWEEN 2604050 AND 2604069", "tdPurchaseOrderTypes WHERE OrderType IN (2604, 2605)", "tdProjects WHERE ProjectID=2604061",
             "tdSuppliers WHERE SupplierID IN (2604001, 2604002)", "tdAddresses WHERE AddressID IN (2604001, 2604002)", "tdProducts WHERE ProductID IN (2604011, 2604012)",
-            "tdCostCenter WHERE CostCenterID=2604071", "tdExpenseCodesProd WHERE ExpenseCode='EC264'",
+            "tdCostCenter WHERE CostCenterID=2604071", "tdPriceRequestJournal WHERE RequestID=2604091", "tdExpenseCodesProd WHERE ExpenseCode='EC264'",
             "tdBlanketPurchaseOrderProductPos WHERE ProductPosID BETWEEN 2604400 AND 2604409", "tdBlanketPurchaseOrderProducts WHERE BlanketOrderProductID=2604401",
             "tdBlanketPurchaseOrders WHERE BlanketOrderID=2604401", "tdProductPlanning WHERE PlanningID BETWEEN 2604500 AND 2604509",
             "tdPurchaseProposals WHERE BatchID=2604601", "tdPurchaseProposalBatches WHERE BatchID=2604601", "tdProductDesc WHERE ProductID=26500002 AND Language='D'" })
@@ -30,7 +30,8 @@ public class ReportRows26PurchaseTests
     // with 2 of 2 open, its position booked on the project; a completed order O3 with an open
     // position; delivery D1 of 4 of O1's first position, delivery D2 of O1's second, which invoice
     // I1 (R-26456, printed) has invoiced in full (with an invoice line without tax key or expense
-    // code); invoice I2 (R-26457) is not printed yet.
+    // code); invoice I2 (R-26457) is not printed yet. Supplier 26401 was reminded twice (type 12),
+    // 26402 once; a price request was made for O2.
     static void mCreate(ClientInfo oClientInfo)
     {
         mDelete(oClientInfo);
@@ -50,7 +51,11 @@ public class ReportRows26PurchaseTests
                 "(2604054, 'W-26454', 2604, 2604001, '26401', 'H4 Lief A', 'L26', 'EUR', 1, '2035-01-20', '2035-01-20', 0, 0, 40, 7.6, 47.6), " +
                 "(2604055, 'W-26455', 2604, 2604001, '26401', 'H4 Lief A', 'L26', 'EUR', 1, '2035-01-21', '2035-01-21', 0, 0, 20, 3.8, 23.8), " +
                 "(2604056, 'R-26456', 2605, 2604001, '26401', 'H4 Lief A', 'L26', 'EUR', 1, '2035-01-25', '2035-01-25', 0, 0, 25, 3.8, 28.8), " +
-                "(2604057, 'R-26457', 2605, 2604002, '26402', 'H4 Lief B', 'L26', 'EUR', 1, '2035-01-26', '2035-01-26', 0, 0, 10, 1.9, 11.9)",
+                "(2604057, 'R-26457', 2605, 2604002, '26402', 'H4 Lief B', 'L26', 'EUR', 1, '2035-01-26', '2035-01-26', 0, 0, 10, 1.9, 11.9), " +
+                "(2604058, 'M-26458', 12, 2604001, '26401', 'H4 Lief A', 'L26', 'EUR', 1, '2035-02-20', NULL, 0, 0, 0, 0, 0), " +
+                "(2604059, 'M-26459', 12, 2604002, '26402', 'H4 Lief B', 'L26', 'EUR', 1, '2035-02-25', NULL, 0, 0, 0, 0, 0), " +
+                "(2604060, 'M-26460', 12, 2604001, '26401', 'H4 Lief A', 'L26', 'EUR', 1, '2035-03-01', NULL, 0, 0, 0, 0, 0)",
+            "tdPriceRequestJournal (RequestID, OrderID) VALUES (2604091, 2604052)",
             "tdPurchaseOrderMainPos (MainPositionID, InitialOrderID, State1, State2, State3) VALUES (2604301, 2604051, 10, 4, 1), (2604302, 2604051, 5, 2, 2), " +
                 "(2604303, 2604052, 2, 0, 0), (2604304, 2604053, 3, 0, 0)",
             "tdPurchaseOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, ProductID, ProductNumber, Name1, Quantity, BaseQuantity, Unit, BaseUnit, Price, PriceS, " +
@@ -64,8 +69,8 @@ public class ReportRows26PurchaseTests
                 "(2604205, 2604056, 1, '1', 2604012, 'P-26402', 'Muffe', 2, 2, 'Stk', 'Stk', 10, 20, 20, '2035-01-25', 2604302, 2604206, 0, 1, 2604071, 'EC264'), " +
                 "(2604208, 2604056, 2, '2', 2604011, 'P-26401', 'Rohr', 1, 1, 'Stk', 'Stk', 5, 5, 5, '2035-01-25', 0, 0, 0, 0, 0, NULL)" })
             DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + s);
-        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdPurchaseOrderPos SET PosType=1 WHERE OrderID BETWEEN 2604050 AND 2604059");
-        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdPurchaseOrders SET BookingPeriod=2035001, OrderState=CASE OrderID WHEN 2604056 THEN 3 WHEN 2604057 THEN 1 ELSE 0 END WHERE OrderID BETWEEN 2604050 AND 2604059");
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdPurchaseOrderPos SET PosType=1 WHERE OrderID BETWEEN 2604050 AND 2604069");
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdPurchaseOrders SET BookingPeriod=2035001, OrderState=CASE OrderID WHEN 2604056 THEN 3 WHEN 2604057 THEN 1 ELSE 0 END, OrderCompleted1=CASE WHEN OrderID=2604053 THEN -1 ELSE 0 END WHERE OrderID BETWEEN 2604050 AND 2604069");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPurchaseOrderTaxes (OrderID, TaxKey, TaxRate, TaxBase, TaxValue) VALUES (2604056, '1', 19, 20, 3.8), (2604056, '0', 0, 5, 0), (2604057, '1', 19, 10, 1.9)");
     }
 
@@ -276,7 +281,8 @@ public class ReportRows26PurchaseTests
 
     // 129 journals: the goods receipts of the year (with the receipts still without invoice), the
     // invoice book (final: up to the first invoice not yet printed; info: all with their state),
-    // the states of the financial documents and the documents still in process.
+    // the states of the financial documents, the documents still in process or completed by
+    // hand, the reminders (and the suppliers reminded most) and the price requests.
     [Fact]
     public void PurchaseJournalsListReceiptsInvoicesAndStates()
     {
@@ -293,12 +299,13 @@ public class ReportRows26PurchaseTests
 
             rs = mrsRun(oClientInfo, "InvoiceJournalFinal", "<cboYear>2035</cboYear><cboNumberRange>ER264</cboNumberRange>");
             Assert.Equal(new[] { "R-26456", "" }, gasColumn(rs, "OrderNumber"));
-            Assert.Equal(new[] { "20", "5" }, gasColumn(rs, "TaxBase"));
-            Assert.Equal(new[] { "3,8", "0" }, gasColumn(rs, "TaxValue"));
+            // One row a tax key of the invoice (the keys of one invoice in no fixed order).
+            Assert.Equal(new[] { "20", "5" }, System.Linq.Enumerable.OrderBy(gasColumn(rs, "TaxBase"), x => x));
+            Assert.Equal(new[] { "0", "3,8" }, System.Linq.Enumerable.OrderBy(gasColumn(rs, "TaxValue"), x => x));
             rs = mrsRun(oClientInfo, "InvoiceJournalInfo", "<cboYear>2035</cboYear><cboNumberRange>ER264</cboNumberRange>");
             Assert.Equal(new[] { "R-26456", "", "R-26457" }, gasColumn(rs, "OrderNumber"));
             Assert.Equal(new[] { "OK", "", "" }, gasColumn(rs, "State"));
-            Assert.Equal(new[] { "23,8", "5", "11,9" }, gasColumn(rs, "SumGross"));
+            Assert.Equal(new[] { "11,9", "23,8", "5" }, System.Linq.Enumerable.OrderBy(gasColumn(rs, "SumGross"), x => x));
 
             const string sDates = "<txtDateFrom>01.01.2035</txtDateFrom><txtDateTo>31.12.2035</txtDateTo>";
             rs = mrsRun(oClientInfo, "OrderStates", sDates + "<cboOrderState>-1</cboOrderState><cboAccountingState>-2</cboAccountingState>");
@@ -306,6 +313,17 @@ public class ReportRows26PurchaseTests
             Assert.Equal(new[] { "R-26457" }, gasColumn(mrsRun(oClientInfo, "OrderStates", sDates + "<cboOrderState>1</cboOrderState><cboAccountingState>-1</cboAccountingState>"), "OrderNumber"));
             rs = mrsRun(oClientInfo, "PuOrdersInterim", sDates + "<cboOrder>OrderNumber</cboOrder>");
             Assert.Equal(new[] { "B-26451", "B-26452", "B-26453", "W-26454", "W-26455" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "B-26453" }, gasColumn(mrsRun(oClientInfo, "PurchaseOrdersCompleted", sDates + "<cboOrder>OrderNumber</cboOrder>"), "OrderNumber"));
+
+            rs = mrsRun(oClientInfo, "TopRemindedSuppliers", sDates);
+            Assert.Equal(new[] { "2604001", "2604002" }, gasColumn(rs, "EntitySuppliers"));
+            Assert.Equal(new[] { "01.03.2035", "25.02.2035" }, gasColumn(rs, "LastRemind"));
+            // The reminder journal has no sort order of its own.
+            Assert.Equal(new[] { "M-26458", "M-26459", "M-26460" }, System.Linq.Enumerable.OrderBy(gasColumn(mrsRun(oClientInfo, "OrderReminderJournal", sDates), "OrderNumber"), x => x));
+            Assert.Equal(new[] { "B-26452" }, gasColumn(mrsRun(oClientInfo, "PriceRequestsJournal", sDates), "OrderNumber"));
+            rs = mrsRun(oClientInfo, "PriceRequestsJournal", sDates + "<chkPositions>-1</chkPositions>");
+            Assert.Equal(new[] { "P-26401" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "2" }, gasColumn(rs, "BaseQuantity"));
         }
         finally { mDelete(oClientInfo); }
     }
