@@ -18,7 +18,8 @@ public class ReportRows26PurchaseTests
         foreach (string s in new[] { "tdPurchaseOrderPos WHERE OrderID BETWEEN 2604050 AND 2604069", "tdPurchaseOrderTaxes WHERE OrderID BETWEEN 2604050 AND 2604069", "tdPurchaseOrderMainPos WHERE MainPositionID BETWEEN 2604300 AND 2604309",
             "tdPurchaseOrders WHERE OrderID BETWEEN 2604050 AND 2604069", "tdPurchaseOrderTypes WHERE OrderType IN (2604, 2605)", "tdProjects WHERE ProjectID=2604061",
             "tdSuppliers WHERE SupplierID IN (2604001, 2604002)", "tdAddresses WHERE AddressID IN (2604001, 2604002)", "tdProducts WHERE ProductID IN (2604011, 2604012)",
-            "tdCostCenter WHERE CostCenterID=2604071", "tdPriceRequestJournal WHERE RequestID=2604091", "tdExpenseCodesProd WHERE ExpenseCode='EC264'",
+            "tdCostCenter WHERE CostCenterID=2604071", "tdExternalProductionOrderPos WHERE OrderID=2604801", "tdExternalProductionOrders WHERE OrderID=2604801",
+            "tdPPSOrderDeleteJournalPos WHERE PPSOrderID=2604811", "tdPPSOrderDeleteJournal WHERE PPSOrderID=2604811", "tdPriceRequestJournal WHERE RequestID=2604091", "tdExpenseCodesProd WHERE ExpenseCode='EC264'",
             "tdBlanketPurchaseOrderProductPos WHERE ProductPosID BETWEEN 2604400 AND 2604409", "tdBlanketPurchaseOrderProducts WHERE BlanketOrderProductID=2604401",
             "tdBlanketPurchaseOrders WHERE BlanketOrderID=2604401", "tdProductPlanning WHERE PlanningID BETWEEN 2604500 AND 2604509",
             "tdPurchaseProposals WHERE BatchID=2604601", "tdPurchaseProposalBatches WHERE BatchID=2604601", "tdProductDesc WHERE ProductID=26500002 AND Language='D'" })
@@ -324,6 +325,40 @@ public class ReportRows26PurchaseTests
             rs = mrsRun(oClientInfo, "PriceRequestsJournal", sDates + "<chkPositions>-1</chkPositions>");
             Assert.Equal(new[] { "P-26401" }, gasColumn(rs, "ProductNumber"));
             Assert.Equal(new[] { "2" }, gasColumn(rs, "BaseQuantity"));
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    // 129 external production: the order placed with supplier 26402 by purchase order B-26452,
+    // the material still to be provided to it (the line provided in full left out), and the
+    // external orders of a deleted production order.
+    [Fact]
+    public void ExternalProductionListsItsOrderOpenProvidingsAndDeletedProductionOrders()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            foreach (string s in new[] {
+                "tdExternalProductionOrders (OrderID, PurchaseOrderID, PurchaseOrderPosID, OrderNumber, OrderDesc, OrderDate, DivisionNr) VALUES " +
+                    "(2604801, 2604052, 2604203, 'EF-264', 'Verzinken', '2035-01-12', 1)",
+                "tdExternalProductionOrderPos (OrderPosID, OrderID, ProductID, Unit, Quantity, DeliveryQuantity, IsExternalProviding, ShowProviding, PPSOrderPosID) VALUES " +
+                    "(2604802, 2604801, 2604012, 'Stk', 4, 1, -1, -1, 2604812), (2604803, 2604801, 2604011, 'Stk', 2, 2, -1, -1, 0)",
+                "tdPPSOrderDeleteJournal (PPSOrderID, PPSOrderNumber, MainPPSOrderID) VALUES (2604811, 'FA-264', 0)",
+                "tdPPSOrderDeleteJournalPos (PPSOrderID, PPSOrderPosID) VALUES (2604811, 2604812)" })
+                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + s);
+            var rs = mrsRun(oClientInfo, "ExternalProductionOrders", Suppliers + "<cboOrder>ep.OrderNumber</cboOrder>");
+            Assert.Equal(new[] { "2604801" }, gasColumn(rs, "EntityExternalProductionOrders"));
+            Assert.Equal(new[] { "2604052" }, gasColumn(rs, "EntityPurchaseOrders"));
+            Assert.Equal(new[] { "P-26401" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "Bestellung" }, gasColumn(rs, "State"));
+            rs = mrsRun(oClientInfo, "ExternalProductionOpenProvidings", "<cboOrder>ep.OrderNumber</cboOrder><txtOrderID>2604801</txtOrderID>");
+            Assert.Equal(new[] { "P-26402" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "1" }, gasColumn(rs, "DeliveryQuantity"));
+            rs.MoveFirst();
+            Assert.Equal("3", rs[6].sValue);
+            rs = mrsRun(oClientInfo, "ExternalProductOrdersForDeletedPO", "<cboOrder>ep.OrderNumber</cboOrder><txtPPSOrderID>2604811</txtPPSOrderID>");
+            Assert.Equal(new[] { "2604801" }, gasColumn(rs, "EntityExternalProductionOrders"));
         }
         finally { mDelete(oClientInfo); }
     }
