@@ -362,4 +362,20 @@ public class ReportRows26PurchaseTests
         }
         finally { mDelete(oClientInfo); }
     }
+
+    // 128 purchase history of a product (db/schema.sql's 2019 history): the orders it was bought
+    // in with quantity and price; asked for offers only, it has none.
+    [Fact]
+    public void PurchaseHistoryListsTheOrdersOfAProduct()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "PurchaseProducts", "<txtProduct>2600012</txtProduct><cboOrderType>2</cboOrderType><cboOrder>PurchaseDate</cboOrder>");
+        Assert.Equal(new[] { "B-26051" }, gasColumn(rs, "OrderNumber"));
+        Assert.Equal(new[] { "26001" }, gasColumn(rs, "SupplierNumber"));
+        Assert.Equal(new[] { "1" }, gasColumn(rs, "Quantity"));
+        Assert.Equal(new[] { "50" }, gasColumn(rs, "Price"));
+        string sInfo = "";
+        Assert.Equal(0, goReport(oClientInfo, "PurchaseProducts").glGetRptPageCount(oClientInfo,
+            "<DlgParams><txtProduct>2600012</txtProduct><cboOrderType>1</cboOrderType></DlgParams>", ref sInfo));
+    }
 }
