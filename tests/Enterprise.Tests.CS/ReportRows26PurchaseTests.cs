@@ -22,7 +22,8 @@ public class ReportRows26PurchaseTests
             "tdPPSOrderDeleteJournalPos WHERE PPSOrderID=2604811", "tdPPSOrderDeleteJournal WHERE PPSOrderID=2604811", "tdPriceRequestJournal WHERE RequestID=2604091", "tdExpenseCodesProd WHERE ExpenseCode='EC264'",
             "tdBlanketPurchaseOrderProductPos WHERE ProductPosID BETWEEN 2604400 AND 2604409", "tdBlanketPurchaseOrderProducts WHERE BlanketOrderProductID=2604401",
             "tdBlanketPurchaseOrders WHERE BlanketOrderID=2604401", "tdProductPlanning WHERE PlanningID BETWEEN 2604500 AND 2604509",
-            "tdPurchaseProposals WHERE BatchID=2604601", "tdPurchaseProposalBatches WHERE BatchID=2604601", "tdProductDesc WHERE ProductID=26500002 AND Language='D'" })
+            "tdPurchaseProposals WHERE BatchID=2604601", "tdPurchaseProposalBatches WHERE BatchID=2604601", "tdProductDesc WHERE ProductID=26500002 AND Language='D'",
+            "tdPurchaseProposalReferences WHERE ProposalID=2604601", "tdSalesOrderPos WHERE OrderPosID=2604702", "tdSalesOrders WHERE OrderID=2604701" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
     }
 
@@ -239,7 +240,7 @@ public class ReportRows26PurchaseTests
 
     // 127 dispo reports: the planned movements of a product with the running stock (one row a
     // movement, summed per day or per calendar week, with the order they come from), a dispo
-    // batch's proposals with their discounted value, and a production result's parts with their
+    // batch's proposals with their discounted value and the sales order one was made for, and a production result's parts with their
     // description in the internal language.
     [Fact]
     public void DispoListsShowPlannedMovementsProposalsAndProductionResults()
@@ -250,7 +251,10 @@ public class ReportRows26PurchaseTests
         {
             foreach (string s in new[] {
                 "tdProductPlanning (PlanningID, OrderPosID, PlanningType, DivisionNr, ProductID, DeliveryDate, Quantity) VALUES " +
-                    "(2604501, 2604201, 1, 1, 2604011, '2035-02-01', -10), (2604502, 0, 0, 1, 2604011, '2035-02-10', 4), (2604503, 0, 0, 1, 2604011, '2035-02-10', 3)",
+                    "(2604501, 2604201, 1, 1, 2604011, '2035-02-01', -10), (2604502, 2604702, 0, 1, 2604011, '2035-02-10', 4), (2604503, 0, 0, 1, 2604011, '2035-02-10', 3)",
+                "tdSalesOrders (OrderID, OrderNumber) VALUES (2604701, 'AB-264')",
+                "tdSalesOrderPos (OrderPosID, OrderID, ProductID) VALUES (2604702, 2604701, 2604011)",
+                "tdPurchaseProposalReferences (ProposalID, ReferenceType, ReferenceID) VALUES (2604601, 0, 2604702)",
                 "tdPurchaseProposalBatches (BatchID, BatchDesc, BatchType, UserName, CreationDate) VALUES (2604601, 'Dispo 264', 1, 'ADM', '2035-01-05')",
                 "tdPurchaseProposals (ProposalID, BatchID, SupplierID, ProductID, DeliveryDate, Quantity, Unit, Price, PriceUnit, Discount, CurrUnit) VALUES " +
                     "(2604601, 2604601, 2604001, 2604011, '2035-02-01', 10, 'Stk', 10, 1, 10, 'EUR'), (2604602, 2604601, 2604002, 2604012, '2035-02-01', 5, 'Stk', 4, 0, 0, 'EUR')",
@@ -261,7 +265,7 @@ public class ReportRows26PurchaseTests
             Assert.Equal(new[] { "10", "-4", "-3" }, gasColumn(rs, "Quantity"));
             Assert.Equal(new[] { "10", "6", "3" }, gasColumn(rs, "StockTemp"));
             Assert.Equal(new[] { "Bestellung", "Auftrag", "Auftrag" }, gasColumn(rs, "TypeName"));
-            Assert.Equal(new[] { "B-26451", "", "" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "B-26451", "AB-264", "" }, gasColumn(rs, "OrderNumber"));
             rs = mrsRun(oClientInfo, "DispoInfoList", sProduct + "<cboDetails>2</cboDetails>");
             Assert.Equal(new[] { "10", "-7" }, gasColumn(rs, "Quantity"));
             Assert.Equal(new[] { "10", "3" }, gasColumn(rs, "StockTemp"));
@@ -271,6 +275,9 @@ public class ReportRows26PurchaseTests
             Assert.Equal(new[] { "P-26401", "P-26402" }, gasColumn(rs, "ProductNumber"));
             Assert.Equal(new[] { "H4 Lief A", "H4 Lief B" }, gasColumn(rs, "matchcodesup"));
             Assert.Equal(new[] { "90", "20" }, gasColumn(rs, "wfSum"));
+            rs = mrsRun(oClientInfo, "DispoReferences", "<txtDispositionBatch>2604601</txtDispositionBatch>");
+            Assert.Equal(new[] { "AB-264" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "4" }, gasColumn(rs, "Quantity"));
 
             rs = mrsRun(oClientInfo, "BasicProductionResults", "<txtResultID>26500001</txtResultID>");
             Assert.Equal(new[] { "P-26b2", "P-26b3" }, gasColumn(rs, "ProductNumber"));
