@@ -23,7 +23,8 @@ public class ReportRows26PurchaseTests
             "tdBlanketPurchaseOrderProductPos WHERE ProductPosID BETWEEN 2604400 AND 2604409", "tdBlanketPurchaseOrderProducts WHERE BlanketOrderProductID=2604401",
             "tdBlanketPurchaseOrders WHERE BlanketOrderID=2604401", "tdProductPlanning WHERE PlanningID BETWEEN 2604500 AND 2604509",
             "tdPurchaseProposals WHERE BatchID=2604601", "tdPurchaseProposalBatches WHERE BatchID=2604601", "tdProductDesc WHERE ProductID=26500002 AND Language='D'",
-            "tdPurchaseProposalReferences WHERE ProposalID=2604601", "tdSalesOrderPos WHERE OrderPosID=2604702", "tdSalesOrders WHERE OrderID=2604701" })
+            "tdPurchaseProposalReferences WHERE ProposalID=2604601", "tdSalesOrderPos WHERE OrderPosID=2604702", "tdSalesOrders WHERE OrderID=2604701",
+            "tdProductStockInfo WHERE ProductID IN (2604011, 2604012)", "tdProductStockNotifications WHERE ProductID IN (2604011, 2604012)" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
     }
 
@@ -100,7 +101,8 @@ public class ReportRows26PurchaseTests
 
             rs = mrsRun(oClientInfo, "OpenOffers", Suppliers + "<cboPrintMode>2</cboPrintMode><cboOrder>PosDeliveryDate</cboOrder>");
             Assert.Equal(new[] { "2604052", "2604051", "2604051" }, gasColumn(rs, "rptGroupOrderID"));
-            Assert.Equal(new[] { "P-26401", "P-26401", "P-26402" }, gasColumn(rs, "ProductNumber"));
+            // Orders by their earliest open delivery date, the positions of one order in no fixed order.
+            Assert.Equal(new[] { "P-26401", "P-26401", "P-26402" }, System.Linq.Enumerable.OrderBy(gasColumn(rs, "ProductNumber"), x => x));
             Assert.Equal(2, mrsRun(oClientInfo, "OpenOffers", Suppliers + "<cboPrintMode>1</cboPrintMode><cboOrder>OrderNumber</cboOrder>").RecordCount);
 
             rs = mrsRun(oClientInfo, "NotInvoicedDeliveries", Suppliers + "<cboPrintMode>2</cboPrintMode><cboOrder>OrderNumber</cboOrder><cboCurrency>EUR</cboCurrency>");
@@ -240,7 +242,8 @@ public class ReportRows26PurchaseTests
 
     // 127 dispo reports: the planned movements of a product with the running stock (one row a
     // movement, summed per day or per calendar week, with the order they come from), a dispo
-    // batch's proposals with their discounted value and the sales order one was made for, and a production result's parts with their
+    // batch's proposals with their discounted value and the sales order one was made for, the
+    // reorder list, and a production result's parts with their
     // description in the internal language.
     [Fact]
     public void DispoListsShowPlannedMovementsProposalsAndProductionResults()
@@ -258,17 +261,19 @@ public class ReportRows26PurchaseTests
                 "tdPurchaseProposalBatches (BatchID, BatchDesc, BatchType, UserName, CreationDate) VALUES (2604601, 'Dispo 264', 1, 'ADM', '2035-01-05')",
                 "tdPurchaseProposals (ProposalID, BatchID, SupplierID, ProductID, DeliveryDate, Quantity, Unit, Price, PriceUnit, Discount, CurrUnit) VALUES " +
                     "(2604601, 2604601, 2604001, 2604011, '2035-02-01', 10, 'Stk', 10, 1, 10, 'EUR'), (2604602, 2604601, 2604002, 2604012, '2035-02-01', 5, 'Stk', 4, 0, 0, 'EUR')",
-                "tdProductDesc (ProductID, Language, DescriptionText) VALUES (26500002, 'D', 'Eichenplatte')" })
+                "tdProductDesc (ProductID, Language, DescriptionText) VALUES (26500002, 'D', 'Eichenplatte')",
+                "tdProductStockInfo (ProductID, VariantID, DivisionNr, Stock) VALUES (2604011, 0, 1, 3), (2604012, 0, 1, 10)",
+                "tdProductStockNotifications (ProductID, VariantID, DivisionNr, StockNotification) VALUES (2604012, 0, 1, 2)" })
                 DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + s);
             const string sProduct = "<txtProductFromExt>P-26401</txtProductFromExt><txtProductToExt>P-26401</txtProductToExt>";
             var rs = mrsRun(oClientInfo, "DispoInfoList", sProduct + "<cboDetails>-1</cboDetails>");
             Assert.Equal(new[] { "10", "-4", "-3" }, gasColumn(rs, "Quantity"));
-            Assert.Equal(new[] { "10", "6", "3" }, gasColumn(rs, "StockTemp"));
+            Assert.Equal(new[] { "13", "9", "6" }, gasColumn(rs, "StockTemp"));  // from the stock of 3
             Assert.Equal(new[] { "Bestellung", "Auftrag", "Auftrag" }, gasColumn(rs, "TypeName"));
             Assert.Equal(new[] { "B-26451", "AB-264", "" }, gasColumn(rs, "OrderNumber"));
             rs = mrsRun(oClientInfo, "DispoInfoList", sProduct + "<cboDetails>2</cboDetails>");
             Assert.Equal(new[] { "10", "-7" }, gasColumn(rs, "Quantity"));
-            Assert.Equal(new[] { "10", "3" }, gasColumn(rs, "StockTemp"));
+            Assert.Equal(new[] { "13", "6" }, gasColumn(rs, "StockTemp"));
             Assert.Equal(new[] { "2035/05", "2035/06" }, gasColumn(mrsRun(oClientInfo, "DispoInfoList", sProduct + "<cboDetails>3</cboDetails>"), "DeliveryWeek"));
 
             rs = mrsRun(oClientInfo, "DispoBatch", "<txtDispositionBatch>2604601</txtDispositionBatch><cboOrder>P.ProductNumber</cboOrder>");
@@ -278,6 +283,15 @@ public class ReportRows26PurchaseTests
             rs = mrsRun(oClientInfo, "DispoReferences", "<txtDispositionBatch>2604601</txtDispositionBatch>");
             Assert.Equal(new[] { "AB-264" }, gasColumn(rs, "OrderNumber"));
             Assert.Equal(new[] { "4" }, gasColumn(rs, "Quantity"));
+
+            // The reorder list: items with a reorder level (of the product or of the division), and
+            // those whose stock is below it.
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdProducts SET StockNotification=5 WHERE ProductID=2604011");
+            const string sRange = "<txtProductFromExt>P-26401</txtProductFromExt><txtProductToExt>P-26402</txtProductToExt>";
+            rs = mrsRun(oClientInfo, "StockNotifyList", sRange + "<cboShowMode>1</cboShowMode>");
+            Assert.Equal(new[] { "P-26401", "P-26402" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "5", "2" }, gasColumn(rs, "hiddenNotify"));
+            Assert.Equal(new[] { "P-26401" }, gasColumn(mrsRun(oClientInfo, "StockNotifyList", sRange + "<cboShowMode>2</cboShowMode>"), "ProductNumber"));
 
             rs = mrsRun(oClientInfo, "BasicProductionResults", "<txtResultID>26500001</txtResultID>");
             Assert.Equal(new[] { "P-26b2", "P-26b3" }, gasColumn(rs, "ProductNumber"));
@@ -289,7 +303,7 @@ public class ReportRows26PurchaseTests
 
     // 129 journals: the goods receipts of the year (with the receipts still without invoice), the
     // invoice book (final: up to the first invoice not yet printed; info: all with their state),
-    // the states of the financial documents, the documents still in process or completed by
+    // the order journal's positions, the states of the financial documents, the documents still in process or completed by
     // hand, the reminders (and the suppliers reminded most) and the price requests.
     [Fact]
     public void PurchaseJournalsListReceiptsInvoicesAndStates()
@@ -321,6 +335,9 @@ public class ReportRows26PurchaseTests
             Assert.Equal(new[] { "R-26457" }, gasColumn(mrsRun(oClientInfo, "OrderStates", sDates + "<cboOrderState>1</cboOrderState><cboAccountingState>-1</cboAccountingState>"), "OrderNumber"));
             rs = mrsRun(oClientInfo, "PuOrdersInterim", sDates + "<cboOrder>OrderNumber</cboOrder>");
             Assert.Equal(new[] { "B-26451", "B-26452", "B-26453", "W-26454", "W-26455" }, gasColumn(rs, "OrderNumber"));
+            rs = mrsRun(oClientInfo, "OrderJournal", Suppliers + "<cboPrintMode>2</cboPrintMode><cboOrder>1</cboOrder>");
+            Assert.Equal(new[] { "2604051", "2604051", "2604052", "2604053" }, gasColumn(rs, "rptGroupOrderID"));
+            Assert.Equal(new[] { "100", "30", "40", "50" }, System.Linq.Enumerable.OrderBy(gasColumn(rs, "InternalTurnover"), x => x));
             Assert.Equal(new[] { "B-26453" }, gasColumn(mrsRun(oClientInfo, "PurchaseOrdersCompleted", sDates + "<cboOrder>OrderNumber</cboOrder>"), "OrderNumber"));
 
             rs = mrsRun(oClientInfo, "TopRemindedSuppliers", sDates);
