@@ -24,7 +24,10 @@ public class ReportRows26PurchaseTests
             "tdBlanketPurchaseOrders WHERE BlanketOrderID=2604401", "tdProductPlanning WHERE PlanningID BETWEEN 2604500 AND 2604509",
             "tdPurchaseProposals WHERE BatchID=2604601", "tdPurchaseProposalBatches WHERE BatchID=2604601", "tdProductDesc WHERE ProductID=26500002 AND Language='D'",
             "tdPurchaseProposalReferences WHERE ProposalID=2604601", "tdSalesOrderPos WHERE OrderPosID=2604702", "tdSalesOrders WHERE OrderID=2604701",
-            "tdProductStockInfo WHERE ProductID IN (2604011, 2604012)", "tdProductStockNotifications WHERE ProductID IN (2604011, 2604012)" })
+            "tdProductStockInfo WHERE ProductID IN (2604011, 2604012)", "tdBasicProductionOrders WHERE OrderID=2604901", "tdBasicProductionResults WHERE ResultID=2604901",
+            "tdBasicProductionResultVariants WHERE ResultID=2604901", "tdBasicProductionResultPos WHERE OrderPosID=2604951",
+            "tdBasicProductionResultPosVariants WHERE OrderPosID=2604951", "tdProductVariants WHERE VariantID IN (2604921, 2604922)",
+            "tdDimensionCombinations WHERE VariantID IN (2604921, 2604922)", "tdCharges WHERE ChargeID IN (2604941, 2604942)", "tdProductStockNotifications WHERE ProductID IN (2604011, 2604012)" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
     }
 
@@ -401,5 +404,40 @@ public class ReportRows26PurchaseTests
         string sInfo = "";
         Assert.Equal(0, goReport(oClientInfo, "PurchaseProducts").glGetRptPageCount(oClientInfo,
             "<DlgParams><txtProduct>2600012</txtProduct><cboOrderType>1</cboOrderType></DlgParams>", ref sInfo));
+    }
+
+    // 127 charge trace of the production by bill of materials: the charge of the produced item
+    // and the charge of the part it took; a part without a charge is not listed.
+    [Fact]
+    public void BasicProductionChargesTraceTheProducedChargeToThePartsCharge()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            foreach (string s in new[] {
+                "tdBasicProductionOrders (OrderID, BPOrderNumber, ProductID, Unit, Quantity, DeliveryDate, DivisionNr) VALUES (2604901, 'BP-264', 2604012, 'Stk', 5, '2035-03-01', 1)",
+                "tdBasicProductionResults (ResultID, OrderID, ProductionDate, Quantity, Unit) VALUES (2604901, 2604901, '2035-02-15', 5, 'Stk')",
+                "tdBasicProductionResultVariants (ResultID, VariantID, Quantity) VALUES (2604901, 2604921, 5)",
+                "tdBasicProductionResultPos (OrderPosID, ResultID, ProductID, Quantity, Unit) VALUES (2604951, 2604901, 2604011, 10, 'Stk')",
+                "tdBasicProductionResultPosVariants (OrderPosID, VariantID, Quantity) VALUES (2604951, 2604922, 10)",
+                "tdProductVariants (VariantID, ProductID, VariantDesc) VALUES (2604921, 2604012, 'CH-M1'), (2604922, 2604011, 'CH-R1')",
+                "tdDimensionCombinations (VariantID, DimensionID, DimensionValueID) VALUES (2604921, 2604931, 2604941), (2604922, 2604931, 2604942)",
+                "tdCharges (ChargeID, ChargeNumber, ProductID, DimensionID) VALUES (2604941, 'CH-M1', 2604012, 2604931), (2604942, 'CH-R1', 2604011, 2604931)" })
+                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + s);
+            var rs = mrsRun(oClientInfo, "BasicProductionCharges", "<txtMainProductID>2604012</txtMainProductID>");
+            Assert.Equal(1, rs.RecordCount);
+            rs.MoveFirst();
+            Assert.Equal("P-26402", rs["ProductNumber"].sValue);
+            Assert.Equal("CH-M1", rs["ChargeNumber"].sValue);
+            Assert.Equal("5", rs["Quantity"].sValue);
+            Assert.Equal("2604011", rs["EntityProducts_$_2"].sValue);
+            Assert.Equal("CH-R1", rs[11].sValue);
+            Assert.Equal("10", rs[13].sValue);
+            string sInfo = "";
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdBasicProductionResultPosVariants WHERE OrderPosID=2604951");
+            Assert.Equal(0, goReport(oClientInfo, "BasicProductionCharges").glGetRptPageCount(oClientInfo, "<DlgParams><txtMainProductID>2604012</txtMainProductID></DlgParams>", ref sInfo));
+        }
+        finally { mDelete(oClientInfo); }
     }
 }
