@@ -27,7 +27,8 @@ public class ReportRows26PurchaseTests
             "tdProductStockInfo WHERE ProductID IN (2604011, 2604012)", "tdBasicProductionOrders WHERE OrderID=2604901", "tdBasicProductionResults WHERE ResultID=2604901",
             "tdBasicProductionResultVariants WHERE ResultID=2604901", "tdBasicProductionResultPos WHERE OrderPosID=2604951",
             "tdBasicProductionResultPosVariants WHERE OrderPosID=2604951", "tdProductVariants WHERE VariantID IN (2604921, 2604922)",
-            "tdDimensionCombinations WHERE VariantID IN (2604921, 2604922)", "tdCharges WHERE ChargeID IN (2604941, 2604942)", "tdProductStockNotifications WHERE ProductID IN (2604011, 2604012)" })
+            "tdDimensionCombinations WHERE VariantID IN (2604921, 2604922)", "tdCharges WHERE ChargeID IN (2604941, 2604942)",
+            "tdStockJournalWarehouse WHERE JournalWarehouseID=2604962", "tdStockJournalMain WHERE JournalMainID=2604961", "tdProductStockNotifications WHERE ProductID IN (2604011, 2604012)" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
     }
 
@@ -407,9 +408,10 @@ public class ReportRows26PurchaseTests
     }
 
     // 127 charge trace of the production by bill of materials: the charge of the produced item
-    // and the charge of the part it took; a part without a charge is not listed.
+    // and the charge of the part it took (a part without a charge is not listed); 128 the goods
+    // receipt the part's charge came in with.
     [Fact]
-    public void BasicProductionChargesTraceTheProducedChargeToThePartsCharge()
+    public void ChargesAreTracedToThePartsChargeAndItsGoodsReceipt()
     {
         var oClientInfo = goSession();
         mCreate(oClientInfo);
@@ -434,6 +436,17 @@ public class ReportRows26PurchaseTests
             Assert.Equal("2604011", rs["EntityProducts_$_2"].sValue);
             Assert.Equal("CH-R1", rs[11].sValue);
             Assert.Equal("10", rs[13].sValue);
+            // 128: the part's charge came in with goods receipt W-26454 from supplier 26401.
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdPurchaseOrderPos SET StockPosID=2604971 WHERE OrderPosID=2604204");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdStockJournalMain (JournalMainID, PosID, ProductID, QuantityAdded) VALUES (2604961, 2604971, 2604011, 4)");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdStockJournalWarehouse (JournalWarehouseID, JournalMainID, QuantityAdded, VariantID) VALUES (2604962, 2604961, 4, 2604922)");
+            rs = mrsRun(oClientInfo, "PurchaseCharges", "<txtCharge>CH-R1</txtCharge><cboOrderType>0</cboOrderType><cboOrder>so.BookingDate</cboOrder>");
+            Assert.Equal(new[] { "W-26454" }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "26401" }, gasColumn(rs, "SupplierNumber"));
+            Assert.Equal(new[] { "CH-R1" }, gasColumn(rs, "ChargeNumber"));
+            rs.MoveFirst();
+            Assert.Equal("4", rs[10].sValue);
+
             string sInfo = "";
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdBasicProductionResultPosVariants WHERE OrderPosID=2604951");
             Assert.Equal(0, goReport(oClientInfo, "BasicProductionCharges").glGetRptPageCount(oClientInfo, "<DlgParams><txtMainProductID>2604012</txtMainProductID></DlgParams>", ref sInfo));
