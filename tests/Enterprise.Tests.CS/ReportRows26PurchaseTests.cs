@@ -19,7 +19,9 @@ public class ReportRows26PurchaseTests
             "tdPurchaseOrders WHERE OrderID BETWEEN 2604050 AND 2604069", "tdPurchaseOrderTypes WHERE OrderType IN (2604, 2605)", "tdProjects WHERE ProjectID=2604061",
             "tdSuppliers WHERE SupplierID IN (2604001, 2604002)", "tdAddresses WHERE AddressID IN (2604001, 2604002)", "tdProducts WHERE ProductID IN (2604011, 2604012)",
             "tdCostCenter WHERE CostCenterID=2604071", "tdExternalProductionOrderPos WHERE OrderID=2604801", "tdExternalProductionOrders WHERE OrderID=2604801",
-            "tdPPSOrderDeleteJournalPos WHERE PPSOrderID=2604811", "tdPPSOrderDeleteJournal WHERE PPSOrderID=2604811", "tdPriceRequestJournal WHERE RequestID=2604091", "tdExpenseCodesProd WHERE ExpenseCode='EC264'",
+            "tdPPSOrderDeleteJournalPos WHERE PPSOrderID=2604811", "tdPPSOrderDeleteJournal WHERE PPSOrderID=2604811",
+            "tdExternalProductionOrderSessions WHERE OrderID=2604801", "tdStockSessions WHERE SessionID=2604821", "tdStockSessionPos WHERE PosID=2604822",
+            "tdStockJournalWarehouse WHERE JournalWarehouseID=2604832", "tdStockJournalMain WHERE JournalMainID=2604831", "tdPriceRequestJournal WHERE RequestID=2604091", "tdExpenseCodesProd WHERE ExpenseCode='EC264'",
             "tdBlanketPurchaseOrderProductPos WHERE ProductPosID BETWEEN 2604400 AND 2604409", "tdBlanketPurchaseOrderProducts WHERE BlanketOrderProductID=2604401",
             "tdBlanketPurchaseOrders WHERE BlanketOrderID=2604401", "tdProductPlanning WHERE PlanningID BETWEEN 2604500 AND 2604509",
             "tdPurchaseProposals WHERE BatchID=2604601", "tdPurchaseProposalBatches WHERE BatchID=2604601", "tdProductDesc WHERE ProductID=26500002 AND Language='D'",
@@ -358,8 +360,8 @@ public class ReportRows26PurchaseTests
     }
 
     // 129 external production: the order placed with supplier 26402 by purchase order B-26452,
-    // the material still to be provided to it (the line provided in full left out), and the
-    // external orders of a deleted production order.
+    // the material still to be provided to it (the line provided in full left out), the material
+    // booked out to it by a stock session, and the external orders of a deleted production order.
     [Fact]
     public void ExternalProductionListsItsOrderOpenProvidingsAndDeletedProductionOrders()
     {
@@ -373,18 +375,37 @@ public class ReportRows26PurchaseTests
                 "tdExternalProductionOrderPos (OrderPosID, OrderID, ProductID, Unit, Quantity, DeliveryQuantity, IsExternalProviding, ShowProviding, PPSOrderPosID) VALUES " +
                     "(2604802, 2604801, 2604012, 'Stk', 4, 1, -1, -1, 2604812), (2604803, 2604801, 2604011, 'Stk', 2, 2, -1, -1, 0)",
                 "tdPPSOrderDeleteJournal (PPSOrderID, PPSOrderNumber, MainPPSOrderID) VALUES (2604811, 'FA-264', 0)",
-                "tdPPSOrderDeleteJournalPos (PPSOrderID, PPSOrderPosID) VALUES (2604811, 2604812)" })
+                "tdPPSOrderDeleteJournalPos (PPSOrderID, PPSOrderPosID) VALUES (2604811, 2604812)",
+                // The stock session that booked 1 of the provided material out to the supplier.
+                "tdStockSessions (SessionID, SessionDesc) VALUES (2604821, 'Beistellung 264')",
+                "tdExternalProductionOrderSessions (OrderID, StockSessionID) VALUES (2604801, 2604821)",
+                "tdStockSessionPos (PosID, SessionID, ProductID, Quantity, Unit, ReferenceEntity, ReferenceInfo) VALUES (2604822, 2604821, 2604012, 1, 'Stk', 'ExternalProductionOrderPos', 2604802)",
+                "tdStockJournalMain (JournalMainID, PosID, ProductID, QuantityRemoved, Unit) VALUES (2604831, 2604822, 2604012, 1, 'Stk')",
+                "tdStockJournalWarehouse (JournalWarehouseID, JournalMainID, QuantityRemoved, Unit) VALUES (2604832, 2604831, 1, 'Stk')" })
                 DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + s);
             var rs = mrsRun(oClientInfo, "ExternalProductionOrders", Suppliers + "<cboOrder>ep.OrderNumber</cboOrder>");
             Assert.Equal(new[] { "2604801" }, gasColumn(rs, "EntityExternalProductionOrders"));
             Assert.Equal(new[] { "2604052" }, gasColumn(rs, "EntityPurchaseOrders"));
             Assert.Equal(new[] { "P-26401" }, gasColumn(rs, "ProductNumber"));
-            Assert.Equal(new[] { "Bestellung" }, gasColumn(rs, "State"));
+            Assert.Equal(new[] { "Lagerbuchung" }, gasColumn(rs, "State"));  // ordered, and material booked out
             rs = mrsRun(oClientInfo, "ExternalProductionOpenProvidings", "<cboOrder>ep.OrderNumber</cboOrder><txtOrderID>2604801</txtOrderID>");
             Assert.Equal(new[] { "P-26402" }, gasColumn(rs, "ProductNumber"));
             Assert.Equal(new[] { "1" }, gasColumn(rs, "DeliveryQuantity"));
             rs.MoveFirst();
             Assert.Equal("3", rs[6].sValue);
+            rs = mrsRun(oClientInfo, "ExternalProductionProducts", "<cboOrder>tdProducts.ProductNumber</cboOrder><txtOrderID>2604801</txtOrderID>");
+            Assert.Equal(new[] { "P-26402" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "1" }, gasColumn(rs, "Quantity"));
+            Assert.Equal(new[] { "4" }, gasColumn(rs, "QuantityNeeded"));
+            // The collective list of the stock sessions marked in the session list.
+            ClientValues.gbClearClientValueList(oClientInfo, "PurchaseOrderStock");
+            ClientValues.gsAddClientValueListItem(oClientInfo, "PurchaseOrderStock", "2604821");
+            rs = mrsRun(oClientInfo, "ExternalProductionPurchaseOrderStock", "<cboOrder>tdProducts.ProductNumber</cboOrder><chkGroupSessionID>-1</chkGroupSessionID>");
+            ClientValues.gbClearClientValueList(oClientInfo, "PurchaseOrderStock");
+            Assert.Equal(new[] { "P-26402" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "2604821" }, gasColumn(rs, "rptGroupStockSessionID"));
+            Assert.Equal("$EntityStockSessions$Beistellung 264", goReport(oClientInfo, "ExternalProductionPurchaseOrderStock").gsGetRptInfoString(oClientInfo,
+                "<DlgParams><RptGroupValue>2604821</RptGroupValue></DlgParams>", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle));
             rs = mrsRun(oClientInfo, "ExternalProductOrdersForDeletedPO", "<cboOrder>ep.OrderNumber</cboOrder><txtPPSOrderID>2604811</txtPPSOrderID>");
             Assert.Equal(new[] { "2604801" }, gasColumn(rs, "EntityExternalProductionOrders"));
         }
