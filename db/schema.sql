@@ -3387,7 +3387,7 @@ INSERT INTO tdInventoryPos (PosID, InventoryID, InventoryPosID, ProductID, Wareh
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS StockWithDrawalType integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdStockSessions (SessionID integer PRIMARY KEY, SessionDesc varchar(100), EditDate timestamp, MovementDate timestamp,
   MovementType integer NOT NULL DEFAULT 0, Processmode integer NOT NULL DEFAULT 0, UserName varchar(50), DivisionNr integer NOT NULL DEFAULT 0, ReadOnly smallint NOT NULL DEFAULT 0);
-ALTER TABLE tdStockSessionPos ADD COLUMN IF NOT EXISTS ReferenceEntity varchar(50), ADD COLUMN IF NOT EXISTS ReferenceInfo integer, ADD COLUMN IF NOT EXISTS EditDate timestamp,
+ALTER TABLE tdStockSessionPos ADD COLUMN IF NOT EXISTS ReferenceEntity varchar(50), ADD COLUMN IF NOT EXISTS ReferenceInfo varchar(255), ADD COLUMN IF NOT EXISTS EditDate timestamp,
   ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
 INSERT INTO tdStockMovementTypes (MovementID, MovementDesc, AddPosition, RemovePosition, MovementExclusion) VALUES
   (10, 'Inventur Zugang', -1, 0, 'Stock'), (11, 'Inventur Abgang', 0, -1, 'Stock') ON CONFLICT DO NOTHING;
