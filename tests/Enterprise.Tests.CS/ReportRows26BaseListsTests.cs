@@ -320,14 +320,14 @@ public class ReportRows26BaseListsTests : IDisposable
         Assert.Equal(new[] { "1", "5" }, gasColumn(rs, "Quantity"));
         Assert.Equal(new[] { "12", "54" }, gasColumn(rs, "Turnover"));
         Assert.Equal(new[] { "CheckBox", "Gesamt", "", "6,00", "66,00" }, masFooter(oCI, "ChiefInfo", sChief));
-        // per weekday (counted from Sunday, as the server's first day), calendar week and fiscal year
+        // per weekday (counted from Sunday, as the server's first day), calendar week (yyyyww, as fnISOweek gives it) and fiscal year
         string sTurnover = "<cboCompareValues>0</cboCompareValues><cboPeriodFrom>2032001</cboPeriodFrom><cboPeriodTo>2032012</cboPeriodTo><chkTurnover>-1</chkTurnover><cboOrder>Key</cboOrder>";
         rs = mrsRun(oCI, "ChiefInfo", "<cboRowView>weekdays</cboRowView>" + sTurnover);
         Assert.Equal(new[] { "Montag", "Dienstag", "Mittwoch", "Samstag" }, gasColumn(rs, "KeyView"));
         Assert.Equal(new[] { "10", "12", "30", "24" }, gasColumn(rs, "Turnover"));
         Assert.Equal(new[] { "CheckBox", "Gesamt", "76,00" }, masFooter(oCI, "ChiefInfo", "<cboRowView>weekdays</cboRowView>" + sTurnover));
         rs = mrsRun(oCI, "ChiefInfo", "<cboRowView>weeks</cboRowView>" + sTurnover);
-        Assert.Equal(new[] { "2", "7", "10" }, gasColumn(rs, "KeyView"));
+        Assert.Equal(new[] { "203202", "203207", "203210" }, gasColumn(rs, "KeyView"));
         Assert.Equal(new[] { "24", "42", "10" }, gasColumn(rs, "Turnover"));
         Assert.Equal(new[] { "76" }, gasColumn(mrsRun(oCI, "ChiefInfo", "<cboRowView>fiscalyears</cboRowView>" + sTurnover), "Turnover"));
         // the matrix of order sources by sales day (the days quoted as the German server reads them)

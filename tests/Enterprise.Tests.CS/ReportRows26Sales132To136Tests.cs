@@ -1,3 +1,4 @@
+using System.Linq;
 using static TestSession;
 using dorrador.BusinessTasks.Base.DataReorg;
 using dorrador.Sys.Data;
@@ -303,8 +304,9 @@ public class ReportRows26Sales132To136Tests
             Assert.Equal(new[] { "RE-2605-1", "GS-2605-2" }, gasColumn(rs, "OrderNumber"));
             Assert.Equal(new[] { "2", "1" }, gasColumn(rs, "Quantity"));
             rs = mrsRun(oClientInfo, "CustomerProducts", "<txtCustomer>26050001</txtCustomer><txtCustomerExt>K-2605-1</txtCustomerExt><cboOrder>SalesDate</cboOrder>");
-            Assert.Equal(new[] { "P-2605-1", "P-2605-2" }, gasColumn(rs, "ProductNumber"));
-            Assert.Equal(new[] { "P-2605-1", "P-2605-2" }, gasColumn(mrsRun(oClientInfo, "PosHistory", "<cboOrder>SalesDate</cboOrder><txtOrderSource>WEB2605</txtOrderSource>"), "ProductNumber"));
+            // Both products are positions of one invoice (one sales date): their order is not fixed.
+            Assert.Equal(new[] { "P-2605-1", "P-2605-2" }, gasColumn(rs, "ProductNumber").OrderBy(s => s));
+            Assert.Equal(new[] { "P-2605-1", "P-2605-2" }, gasColumn(mrsRun(oClientInfo, "PosHistory", "<cboOrder>SalesDate</cboOrder><txtOrderSource>WEB2605</txtOrderSource>"), "ProductNumber").OrderBy(s => s));
             Assert.Equal(new[] { "GS-2605-2" }, gasColumn(mrsRun(oClientInfo, "PosHistory", "<cboOrder>SalesDate</cboOrder><cboCustomerGroup>KG2605B</cboCustomerGroup>"), "OrderNumber"));
             // The invoice's project lies in a sub-group of project group PRJ2605: only the
             // sub-group option reaches it from the main group.
