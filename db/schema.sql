@@ -1772,7 +1772,9 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
   ('TurnoverRepProGr', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'TurnoverRepProGr', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.TurnoverRepProGr'),
   ('VisitGroupMembers', 'dorrador.BusinessTasks.Reporting.CRMSalesLists', 'VisitGroupMembers', 'dorrador.BusinessTasks.Reporting.CRMSalesLists.VisitGroupMembers'),
   ('Comments', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'Comments', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.Comments'),
-  ('StateCategory', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'StateCategory', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.StateCategory'),
+  ('StateCategory1', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'StateCategory', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.StateCategory'),
+  ('StateCategory2', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'StateCategory', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.StateCategory'),
+  ('StateCategory3', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'StateCategory', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.StateCategory'),
   ('StateUser', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'StateUser', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.StateUser'),
   ('SupplierCases', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'SupplierCases', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.SupplierCases'),
   ('SupportSuppliersList', 'dorrador.BusinessTasks.Reporting.CRMSupportLists', 'SuppliersList', 'dorrador.BusinessTasks.Reporting.CRMSupportLists.SuppliersList'),
@@ -5412,6 +5414,9 @@ CREATE TABLE IF NOT EXISTS tdCRMSalesProjects (ProjectID integer PRIMARY KEY, Pr
 CREATE TABLE IF NOT EXISTS tdRepresentativeGroups (RepresentativeGroupName varchar(50) PRIMARY KEY, RepresentativeGroupTree varchar(255),
   RepresentativeGroupDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdLeadTransferStates (StateID integer PRIMARY KEY, StateDesc varchar(100));
+-- 125's contact list names a contact's campaign, its visit list the products a visit was about.
+CREATE TABLE IF NOT EXISTS tdCampaigns (CampaignID integer PRIMARY KEY, CampaignName varchar(100));
+CREATE TABLE IF NOT EXISTS tdSalesContactProducts (SalesContactID integer, ProductID integer);
 -- 122/125/135: projects (of a customer, in a group and a state) and the products booked on them.
 CREATE TABLE IF NOT EXISTS tdProjects (ProjectID integer PRIMARY KEY, ProjectNumber varchar(50), Matchcode varchar(100), CustomerID integer,
   DivisionNr integer NOT NULL DEFAULT 1, ProjectGroup varchar(50), ProjectState varchar(50), ProjectManager varchar(50), StartDate timestamp,

@@ -84,11 +84,10 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 			sClause = msGetClause(oClientInfo, sParams);
 
-			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "ProductNumber");
-			// A non-empty sort value must consist only of word characters, dots, commas and
-			// spaces, or it falls back to ProductNumber. An empty value passes through unchanged
-			// and leaves the ORDER BY with nothing after it.
-			if (sOrder.bIsNotNullOrEmpty() && !Regex.IsMatch(sOrder, @"^[\w\.\, ]+$")) sOrder = "ProductNumber";
+			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(ProductNumber)");
+			// A sort value must consist only of word characters, brackets, dots, commas and
+			// spaces, or it falls back to the product number.
+			if (sOrder.bIsNullOrEmpty() || !Regex.IsMatch(sOrder, @"^[\w\.\,() ]+$")) sOrder = "MIN(ProductNumber)";
 
 			sSQL = "SELECT tdStatSalesDetail.ProductID AS EntityProducts, MIN(ProductNumber), MIN(Matchcode), "
 				+ " MIN(tdProducts.ManufacturerNumber) , "

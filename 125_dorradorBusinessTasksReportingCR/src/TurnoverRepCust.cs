@@ -71,14 +71,14 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             int nPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
             string sMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
-            string rsOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "CustomerNumber");
+            string rsOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(CustomerNumber)");
             if (!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
                 if (Sys.Tools.StringFunctions.Left(rsOrder, 10) == "SumRevenue")
-                    rsOrder = "CustomerNumber";
+                    rsOrder = "MIN(CustomerNumber)";
             }
             if (rsOrder != null && !Regex.IsMatch(rsOrder, @"^[\w\s.,()]*$"))
-                rsOrder = "CustomerNumber";
+                rsOrder = "MIN(CustomerNumber)";
 
             sSQLCommand = "SELECT tdStatSalesDetail.CustomerID AS EntityCustomers," +
                                 "   MIN(CustomerNumber),MIN(Matchcode), " +
