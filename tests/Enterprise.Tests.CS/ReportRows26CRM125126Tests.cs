@@ -1,0 +1,112 @@
+using static TestSession;
+using dorrador.Sys.Data;
+using dorrador.Sys.Main;
+using Xunit;
+
+// Issue 26, parts 125 (CRMSalesLists) and 126 (CRMSupportLists): their report rows run as the
+// report viewer runs them (ReportRows26Tests.mrsRun) on data of their own (IDs 26125xx/26126xx,
+// sales periods of 2033), which each test makes and removes again.
+public class ReportRows26CRM125126Tests
+{
+    const string Year2033 = "<cboCompareValues>0</cboCompareValues><cboYear>2033</cboYear><cboPeriodFrom>2033001</cboPeriodFrom><cboPeriodTo>2033012</cboPeriodTo>";
+
+    static void mExec(ClientInfo oClientInfo, params string[] asSql)
+    {
+        foreach (string sSql in asSql) Assert.True(DataMethods2.glDBExecute(oClientInfo, sSql) >= 0, sSql + oClientInfo.oErrors.sErrText());
+    }
+
+    // The given columns of every row of the page: "a|b;c|d;".
+    static string msRows(Recordset rs, params int[] alCols)
+    {
+        string s = "";
+        for (rs.MoveFirst(); !rs.EOF; rs.MoveNext())
+        {
+            for (int i = 0; i < alCols.Length; i++) s += (i > 0 ? "|" : "") + (rs[alCols[i]].Value is decimal c ? c.ToString("0.##", System.Globalization.CultureInfo.InvariantCulture) : rs[alCols[i]].sValue);
+            s += ";";
+        }
+        return s;
+    }
+
+    const string sRemoveSales = "DELETE FROM tdStatSalesDetail WHERE StatID BETWEEN 2612500 AND 2612599;" +
+        "DELETE FROM tdStatSalesRepresentatives WHERE RepresentativeID BETWEEN 2612500 AND 2612599;" +
+        "DELETE FROM tdStatSalesRepresentativeGroups WHERE RepresentativeGroup = 'RG125';" +
+        "DELETE FROM tdRepresentativeGroups WHERE RepresentativeGroupName = 'RG125';" +
+        "DELETE FROM tdStatSalesCustomers WHERE CustomerID BETWEEN 2612500 AND 2612599;" +
+        "DELETE FROM tdCommissionGroups WHERE CommissionGroupName LIKE 'PROV125%';" +
+        "DELETE FROM tdSalesDistricts WHERE SalesDistrictID = 2612501;" +
+        "DELETE FROM tdEmployees WHERE EmployeeID = 2612501;" +
+        "DELETE FROM tdRepresentatives WHERE RepresentativeID BETWEEN 2612500 AND 2612599;" +
+        "DELETE FROM tdCustomers WHERE CustomerID BETWEEN 2612500 AND 2612599;" +
+        "DELETE FROM tdProducts WHERE ProductID BETWEEN 2612500 AND 2612599;" +
+        "DELETE FROM tdAddresses WHERE AddressID BETWEEN 2612500 AND 2612599";
+
+    // Two representatives of group RG125 sold two products to two customers in 2033; one
+    // statistics row is a set's part (CombinationsMark 2), which the lists leave out.
+    [Fact]
+    public void RepresentativeTurnoverListsSumPerCustomerProductAndGroup()
+    {
+        var oClientInfo = goSession();
+        mExec(oClientInfo, sRemoveSales,
+            "INSERT INTO tdPeriods (Period) SELECT 2033000 + m FROM generate_series(1, 12) m ON CONFLICT DO NOTHING",
+            "INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, City) VALUES (2612501, 'A-12501', 'Vertreter Eins', 'Kiel'), " +
+            "(2612502, 'A-12502', 'Vertreter Zwei', 'Kiel'), (2612511, 'A-12511', 'Kunde Eins', 'Kiel'), (2612512, 'A-12512', 'Kunde Zwei', 'Husum')",
+            "INSERT INTO tdRepresentativeGroups VALUES ('RG125', 'RG125', 'Gruppe 125')",
+            "INSERT INTO tdCommissionGroups (CommissionGroupName, CommissionGroupDesc, CommissionBase, CommissionRate) VALUES " +
+            "('PROV125A', 'Provision Umsatz', 0, 5), ('PROV125B', 'Provision Ertrag', 1, 10)",
+            "INSERT INTO tdRepresentatives (RepresentativeID, AddressID, RepresentativeNumber, RepresentativeGroup, MatchcodeAdd, CommissionGroup) VALUES " +
+            "(2612501, 2612501, 'V-12501', 'RG125', 'Eins', 'PROV125A'), (2612502, 2612502, 'V-12502', 'RG125', 'Zwei', 'PROV125B')",
+            "INSERT INTO tdSalesDistricts VALUES (2612501, 'Bezirk 125')",
+            "INSERT INTO tdEmployees (EmployeeID, AddressID, UserAccount) VALUES (2612501, 2612501, '" + oClientInfo.oClientProperties.sCurrentUser + "')",
+            "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID, Representative, CustomerGroup, SalesDistrictID) VALUES " +
+            "(2612511, 'K-12511', 2612511, 2612501, 'KG125A', 2612501), (2612512, 'K-12512', 2612512, 2612501, 'KG125B', 2612501)",
+            "INSERT INTO tdStatSalesCustomers (CustomerID, SalesPeriod, DivisionNr, Quantity, Turnover, Revenue) VALUES (2612511, 2032001, 1, 1, 70, 30), " +
+            "(2612511, 2033001, 1, 2, 100, 40), (2612511, 2033002, 1, 1, 50, 20), (2612512, 2033001, 1, 5, 80, 10), (2612512, 2033003, 1, 3, 120, 45)",
+            "INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, ProductGroup) VALUES (2612521, 'P-12521', 'Schraube', 'PG125'), " +
+            "(2612522, 'P-12522', 'Mutter', 'PG125')",
+            "INSERT INTO tdStatSalesDetail (StatID, SalesPeriod, SalesDate, CustomerID, ProductID, RepresentativeID, CustomerGroup, ProductGroup, " +
+            "RepresentativeGroup, DivisionNr, CombinationsMark, Quantity, Turnover, Revenue) VALUES " +
+            "(2612501, 2033001, '2033-01-10', 2612511, 2612521, 2612501, 'KG125A', 'PG125', 'RG125', 1, 0, 2, 100, 40), " +
+            "(2612502, 2033002, '2033-02-10', 2612511, 2612522, 2612501, 'KG125A', 'PG125', 'RG125', 1, 0, 1, 50, 20), " +
+            "(2612503, 2033003, '2033-03-10', 2612512, 2612521, 2612501, 'KG125B', 'PG125', 'RG125', 1, 0, 3, 120, 45), " +
+            "(2612504, 2033001, '2033-01-10', 2612512, 2612522, 2612502, 'KG125B', 'PG125', 'RG125', 1, 0, 5, 80, 10), " +
+            "(2612505, 2033001, '2033-01-10', 2612511, 2612522, 2612501, 'KG125A', 'PG125', 'RG125', 1, 2, 9, 999, 99)",
+            "INSERT INTO tdStatSalesRepresentatives (RepresentativeID, SalesPeriod, DivisionNr, Quantity, Turnover, Revenue) VALUES " +
+            "(2612501, 2033001, 1, 2, 100, 40), (2612501, 2033002, 1, 1, 50, 20), (2612501, 2033003, 1, 3, 120, 45), (2612502, 2033001, 1, 5, 80, 10)",
+            "INSERT INTO tdStatSalesRepresentativeGroups (RepresentativeGroup, SalesPeriod, DivisionNr, Quantity, Turnover, Revenue) VALUES " +
+            "('RG125', 2033001, 1, 7, 180, 50), ('RG125', 2033002, 1, 1, 50, 20), ('RG125', 2033003, 1, 3, 120, 45)");
+        try
+        {
+            string sDialog = Year2033 + "<cboCurrency>" + Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + "</cboCurrency>";
+            string sRep1 = sDialog + "<txtRepresentative>2612501</txtRepresentative>";
+            string sGroup = sDialog + "<cboRepresentativeGroup>RG125</cboRepresentativeGroup>";
+            // Representative 1's customers, products, customer and product groups; the set's part is left out.
+            Assert.Equal("K-12511|3|150|60;K-12512|3|120|45;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepCust", sRep1 + "<cboOrder>MIN(CustomerNumber)</cboOrder>"), 1, 3, 4, 5));
+            Assert.Equal("P-12521|5|220|85;P-12522|1|50|20;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepPro", sRep1), 1, 3, 4, 5));
+            Assert.Equal("KG125A|150;KG125B|120;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepCustG", sRep1 + "<cboOrder>CustomerGroup</cboOrder>"), 1, 4));
+            Assert.Equal("PG125|6|270|105;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepProGr", sRep1 + "<cboOrder>ProductGroup</cboOrder>"), 1, 3, 4, 5));
+            Assert.Equal("10.01.2033|100|100;10.02.2033|50|150;10.03.2033|120|270;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepDays",
+                sRep1 + "<txtDateFrom>01.01.2033</txtDateFrom><txtDateTo>31.12.2033</txtDateTo>"), 0, 2, 4));
+            Assert.Equal("2033001|100;2033002|50;2033003|120;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepPer", sRep1), 0, 3).Substring(0, 35));
+            // The user's own customers (the employee's representative 1), whoever sold to them; last year beside.
+            Assert.Equal("P-12521|5|220;P-12522|6|130;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "MyCustomerProdTurnover", sDialog + "<cboOrder>MIN(ProductNumber)</cboOrder>"), 1, 4, 5));
+            Assert.Equal("K-12511|150|70;K-12512|200|;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "MyCustomersTurnover", sDialog + "<cboOrder>CustomerNumber</cboOrder>"), 1, 8, 9));
+            // Both representatives, their group, its customers and products, and their commission
+            // (5 % of the turnover, 10 % of the revenue).
+            string sBoth = sDialog + "<txtRepresentativeFromExt>V-12501</txtRepresentativeFromExt><txtRepresentativeToExt>V-12502</txtRepresentativeToExt>";
+            Assert.Equal("V-12501|270;V-12502|80;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRep", sBoth + "<cboOrder>RepresentativeNumber</cboOrder>"), 1, 4));
+            Assert.Equal("V-12501|270|13.5;V-12502|10|1;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "CommisionsList", sBoth), 0, 7, 9));
+            Assert.Equal("RG125|11|350|115;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepG", sDialog + "<cboOrder>p.RepresentativeGroupName</cboOrder>"), 1, 3, 4, 5));
+            Assert.Equal("2033001|180;2033002|50;2033003|120;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepGPer", sGroup), 0, 3).Substring(0, 35));
+            Assert.Equal("K-12511|150;K-12512|200;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepGCus", sGroup + "<cboOrder>MIN(CustomerNumber)</cboOrder>"), 1, 4));
+            Assert.Equal("KG125A|150;KG125B|200;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepGCusG", sGroup + "<cboOrder>CustomerGroup</cboOrder>"), 1, 4));
+            Assert.Equal("P-12521|220;P-12522|130;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepGPro", sGroup + "<cboOrder>MIN(ProductNumber)</cboOrder>"), 1, 4));
+            Assert.Equal("PG125|350;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepGProG", sGroup + "<cboOrder>ProductGroup</cboOrder>"), 1, 4));
+            // The sales district, and its customers with their representative.
+            string sDistrict = sDialog + "<cboSalesDistrictID>2612501</cboSalesDistrictID>";
+            Assert.Equal("Bezirk 125|11|350;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverCusts", sDistrict), 0, 1, 2));
+            Assert.Equal("K-12511|Vertreter Eins|150;K-12512|Vertreter Eins|200;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverCusts",
+                sDistrict + "<chkWithCustomers>-1</chkWithCustomers><cboOrder>CustomerNumber</cboOrder>"), 2, 4, 6));
+        }
+        finally { mExec(oClientInfo, sRemoveSales); }
+    }
+}
