@@ -16,16 +16,18 @@ public class ReportRows26CRM125126Tests
     }
 
     // The given columns of every row of the page: "a|b;c|d;".
-    static string msRows(Recordset rs, params int[] alCols)
+    static string msRows(Recordset rs, params object[] alCols)
     {
         string s = "";
         for (rs.MoveFirst(); !rs.EOF; rs.MoveNext())
         {
-            for (int i = 0; i < alCols.Length; i++) s += (i > 0 ? "|" : "") + (rs[alCols[i]].Value is decimal c ? c.ToString("0.##", System.Globalization.CultureInfo.InvariantCulture) : rs[alCols[i]].sValue);
+            for (int i = 0; i < alCols.Length; i++) s += (i > 0 ? "|" : "") + msValue(alCols[i] is int n ? rs[n] : rs[(string)alCols[i]]);
             s += ";";
         }
         return s;
     }
+
+    static string msValue(Field f) => f.Value is decimal c ? c.ToString("0.##", System.Globalization.CultureInfo.InvariantCulture) : f.sValue;
 
     const string sRemoveSales = "DELETE FROM tdStatSalesDetail WHERE StatID BETWEEN 2612500 AND 2612599;" +
         "DELETE FROM tdStatSalesRepresentatives WHERE RepresentativeID BETWEEN 2612500 AND 2612599;" +
@@ -108,5 +110,52 @@ public class ReportRows26CRM125126Tests
                 sDistrict + "<chkWithCustomers>-1</chkWithCustomers><cboOrder>CustomerNumber</cboOrder>"), 2, 4, 6));
         }
         finally { mExec(oClientInfo, sRemoveSales); }
+    }
+    const string sRemoveContacts = "DELETE FROM tdVisits WHERE VisitID BETWEEN 2612530 AND 2612549;" +
+        "DELETE FROM tdSalesContacts WHERE ContactID BETWEEN 2612530 AND 2612549;" +
+        "DELETE FROM tdContacts WHERE ContactID BETWEEN 2612530 AND 2612549;" +
+        "DELETE FROM tdSalesContactTypes WHERE TypeID BETWEEN 2612530 AND 2612549;" +
+        "DELETE FROM tdSalesContactTopics WHERE TopicID = 2612531;" +
+        "DELETE FROM tdSalesContactResults WHERE ResultID = 2612531;" +
+        "DELETE FROM tdRepresentatives WHERE RepresentativeID = 2612541;" +
+        "DELETE FROM tdAddresses WHERE AddressID BETWEEN 2612530 AND 2612549";
+
+    // Addresses A-12531 (two contacts in May 2033, one with its contact person), A-12532 (a visit
+    // of representative V-12541 in June) and A-12533 (no contact at all).
+    [Fact]
+    public void ContactListsShowAnAddresssContactsVisitsAndTheAddressesWithout()
+    {
+        var oClientInfo = goSession();
+        mExec(oClientInfo, sRemoveContacts,
+            "INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, City) VALUES (2612531, 'A-12531', 'Kontakt Eins', 'Kiel'), " +
+            "(2612532, 'A-12532', 'Kontakt Zwei', 'Kiel'), (2612533, 'A-12533', 'Ohne Kontakt', 'Husum'), (2612541, 'A-12541', 'Vertreter Vier', 'Kiel')",
+            "INSERT INTO tdRepresentatives (RepresentativeID, AddressID, RepresentativeNumber) VALUES (2612541, 2612541, 'V-12541')",
+            "INSERT INTO tdContacts (ContactID, AddressID, Matchcode, PhoneNr) VALUES (2612531, 2612531, 'Frau Meier', '0431-1')",
+            "INSERT INTO tdSalesContactTypes (TypeID, TypeDesc, IsVisit) VALUES (2612531, 'Telefonat', 0), (2612532, 'Besuch', -1)",
+            "INSERT INTO tdSalesContactTopics (TopicID, TopicDesc) VALUES (2612531, 'Angebot')",
+            "INSERT INTO tdSalesContactResults (ResultID, ResultDesc) VALUES (2612531, 'Interesse')",
+            "INSERT INTO tdSalesContacts (ContactID, ContactDate, ContactDesc, ContactType, ContactTopic, ContactResult, AddressID, ContactPartner, " +
+            "RepresentativeID, UserName) VALUES (2612531, '2033-05-02', 'Angebot besprochen', 2612531, 2612531, 2612531, 2612531, 2612531, NULL, 'ADM'), " +
+            "(2612532, '2033-05-09', 'Nachgefasst', 2612531, 2612531, 2612531, 2612531, NULL, NULL, 'ADM'), " +
+            "(2612533, '2033-06-01', 'Erstbesuch', 2612532, 2612531, 2612531, 2612532, NULL, 2612541, 'ADM')",
+            "INSERT INTO tdVisits (VisitID, SalesContactID, IsPlanned) VALUES (2612533, 2612533, 0)");
+        try
+        {
+            string sAddresses = "<cboUse>1</cboUse><txtAddressFromExt>A-12531</txtAddressFromExt><txtAddressToExt>A-12533</txtAddressToExt>";
+            var rs = ReportRows26Tests.mrsRun(oClientInfo, "ContactsList", sAddresses + "<cboOrder>tdSalesContacts.ContactDate</cboOrder>");
+            Assert.Equal("A-12531|Angebot besprochen|Frau Meier|0431-1;A-12531|Nachgefasst||;A-12532|Erstbesuch||;", msRows(rs, "AddressNumber", "ContactDesc", "ContactPartnerMatchcode", "ContactPartnerPhoneNr"));
+            Assert.Equal(new[] { "Telefonat", "Telefonat", "Besuch" }, gasColumn(rs, "TypeDesc"));
+            Assert.Equal(new[] { "", "", "V-12541" }, gasColumn(rs, "RepresentativeNumber"));
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "ContactsAddressList", "<txtAddressIDExt>A-12531</txtAddressIDExt><cboOrder>tdSalesContacts.ContactDate</cboOrder>");
+            Assert.Equal("Angebot besprochen|Frau Meier|Administrator|Interesse;Nachgefasst||Administrator|Interesse;", msRows(rs, 2, 3, 4, 7));
+            // Without contacts: A-12533 at all, all three after the last contact.
+            Assert.Equal("A-12533|Ohne Kontakt;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "NoContactsList", sAddresses + "<cboOrder>tdAddresses.AddressNumber</cboOrder>"), 1, 2));
+            Assert.Equal("A-12531;A-12532;A-12533;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "NoContactsList", sAddresses +
+                "<txtContactDateFrom>02.06.2033</txtContactDateFrom><cboOrder>tdAddresses.AddressNumber</cboOrder>"), 1));
+            // The representative's visits: the contact of type "Besuch" done at A-12532.
+            string sVisits = "<txtRepresentativeID>2612541</txtRepresentativeID><txtDateFrom>01.01.2033</txtDateFrom><txtDateTo>31.12.2033</txtDateTo>";
+            Assert.Equal("Erstbesuch|Besuch|Kontakt Zwei;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "SalesVisitsListRepresentative", sVisits + "<cboOrder>SC.ContactDate</cboOrder>"), 2, 5, 8));
+        }
+        finally { mExec(oClientInfo, sRemoveContacts); }
     }
 }
