@@ -158,4 +158,42 @@ public class ReportRows26CRM125126Tests
         }
         finally { mExec(oClientInfo, sRemoveContacts); }
     }
+    const string sRemoveOrders = "DELETE FROM tdSalesOrderPos WHERE OrderID BETWEEN 2612550 AND 2612559;" +
+        "DELETE FROM tdSalesOrders WHERE OrderID BETWEEN 2612550 AND 2612559;" +
+        "DELETE FROM tdCustomers WHERE CustomerID = 2612551; DELETE FROM tdAddresses WHERE AddressID = 2612551;" +
+        "DELETE FROM tdSalesDistricts WHERE SalesDistrictID = 2612551; DELETE FROM tdTours WHERE TourID = 2612551";
+
+    // District and tour 2612551: an order (net 100) and an invoice (net 200, two positions) of
+    // customer K-12551; a third order, still being entered (OrderState 0), is left out.
+    [Fact]
+    public void DistrictAndTourSalesListsShowTheirOrdersAndPositions()
+    {
+        var oClientInfo = goSession();
+        string sCurr = Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod);
+        mExec(oClientInfo, sRemoveOrders,
+            "INSERT INTO tdSalesDistricts VALUES (2612551, 'Bezirk 12551')", "INSERT INTO tdTours VALUES (2612551, 'Tour 12551')",
+            "INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, City) VALUES (2612551, 'A-12551', 'Bezirkskunde', 'Kiel')",
+            "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID, SalesDistrictID, TourID) VALUES (2612551, 'K-12551', 2612551, 2612551, 2612551)",
+            "INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, OrderTypeInitials, CustomerID, AddressID, CustomerNumber, Matchcode, SalesDistrictID, " +
+            "TourID, OrderState, OrderSumGross, TaxSum, CurrUnit, BookingPeriod, BookingDate, DeliveryDate, DivisionNr) VALUES " +
+            "(2612551, 'AB-12551', 2, 'AB', 2612551, 2612551, 'K-12551', 'Bezirkskunde', 2612551, 2612551, 1, 119, 19, '" + sCurr + "', 2033005, '2033-05-02', '2033-05-10', 1), " +
+            "(2612552, 'RE-12552', 4, 'RE', 2612551, 2612551, 'K-12551', 'Bezirkskunde', 2612551, 2612551, 1, 238, 38, '" + sCurr + "', 2033005, '2033-05-03', '2033-05-11', 1), " +
+            "(2612553, 'AB-12553', 2, 'AB', 2612551, 2612551, 'K-12551', 'Bezirkskunde', 2612551, 2612551, 0, 50, 0, '" + sCurr + "', 2033005, '2033-05-04', '2033-05-12', 1)",
+            "INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, PosType, ProductNumber, Name1, Quantity, Unit, DeliveryDate, WeightS, WeightUnit) VALUES " +
+            "(2612552, 2612552, 1, '1', 1, 'P-12521', 'Schraube', 4, 'Stk', '2033-05-11', 2, 'kg'), (2612553, 2612552, 2, '2', 1, 'P-12522', 'Mutter', 6, 'Stk', '2033-05-11', 1, 'kg')");
+        try
+        {
+            var rs = ReportRows26Tests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder>");
+            Assert.Equal("AB-12551|Auftrag|119|100;RE-12552|Rechnung|238|200;", msRows(rs, "OrderNumber", "TypeDesc", "OwnOrderSumGross", "OwnOrderSumNet"));
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder><cboOrderType2>4</cboOrderType2>");
+            Assert.Equal("RE-12552;", msRows(rs, "OrderNumber"));
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder><chkDetails>-1</chkDetails>");
+            Assert.Equal("2612552|P-12521|4;2612552|P-12522|6;", msRows(rs, "rptGroupOrderID", "ProductNumber", "Quantity"));
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "ToursSalesList", "<cboTourID>2612551</cboTourID><cboOrder>tdSalesOrders.OrderNumber</cboOrder>");
+            Assert.Equal("AB-12551|AB|119;RE-12552|RE|238;", msRows(rs, "OrderNumber", "OrderTypeInitials", "OwnOrderSumGross"));
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "ToursSalesList", "<cboTourID>2612551</cboTourID><cboOrder>tdSalesOrders.OrderNumber</cboOrder><chkDetails>-1</chkDetails>");
+            Assert.Equal("2612552|P-12521|4|2.0000 kg;2612552|P-12522|6|1.0000 kg;", msRows(rs, "rptGroupOrderID", "ProductNumber", "Quantity", "Weight"));
+        }
+        finally { mExec(oClientInfo, sRemoveOrders); }
+    }
 }
