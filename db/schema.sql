@@ -4415,7 +4415,8 @@ INSERT INTO tdSalesContacts (ContactID, ContactDate, ContactDesc, ContactType, C
 INSERT INTO tdVisits (VisitID, SalesContactID) VALUES (9791, 9791), (9792, 9792), (9793, 9793) ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdSupportCases (CaseID integer PRIMARY KEY, CaseNumber varchar(50), CaseDesc varchar(255), AddressID integer, CaseState integer,
   ContactID integer, ProductID integer, SupplierID integer, DeviceID integer, CasePriority integer, Category1 integer, Category2 integer, Category3 integer,
-  SupportQuestion text, SupportReply text, ExpectedCost numeric(19,4) NOT NULL DEFAULT 0, DueDate timestamp, CompletedDate timestamp, HandlingUser varchar(50), CreationDate timestamp, ChangeDate timestamp, ChangeUser varchar(50));
+  SupportQuestion text, SupportReply text, ExpectedCost numeric(19,4) NOT NULL DEFAULT 0, DueDate timestamp, CompletedDate timestamp, HandlingUser varchar(50), CreationDate timestamp, ChangeDate timestamp, ChangeUser varchar(50),
+  ProjectID integer, SupportSource integer);
 CREATE TABLE IF NOT EXISTS tdHiringTimes (EntryID integer PRIMARY KEY, EntityID integer, RecordID integer, WorkingDate timestamp,
   TimeTypeID integer, ActivityID integer, StartTime timestamp, EndTime timestamp, Amount numeric(18,4), EntryDesc varchar(255),
   ResourceID integer, IsCalculated integer, Memo text, IsDayToday smallint NOT NULL DEFAULT 0);

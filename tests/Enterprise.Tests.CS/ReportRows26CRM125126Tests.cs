@@ -196,4 +196,55 @@ public class ReportRows26CRM125126Tests
         }
         finally { mExec(oClientInfo, sRemoveOrders); }
     }
+    const string sRemoveSupport = "DELETE FROM tdSupportCaseComments WHERE CommentID BETWEEN 2612600 AND 2612699;" +
+        "DELETE FROM tdSupportCases WHERE CaseID BETWEEN 2612600 AND 2612699;" +
+        "DELETE FROM tdSupportCategories WHERE CategoryID BETWEEN 2612600 AND 2612699;" +
+        "DELETE FROM tdSupportCaseStates WHERE CaseStateID BETWEEN 2612600 AND 2612699;" +
+        "DELETE FROM tdSupportCasePriorities WHERE PriorityID = 2612601;" +
+        "DELETE FROM tdContacts WHERE ContactID = 2612601; DELETE FROM tdAddresses WHERE AddressID = 2612601";
+
+    // 126: three open cases of address A-12601 (two of category "Hardware 126" with priority
+    // "Hoch 126", one of "Software 126"; the first also of the type-2 category "Drucker 126"), and
+    // a closed one that the state filter leaves out; two comments on the first case.
+    [Fact]
+    public void SupportListsCountOpenCasesPerCategoryAndUserAndListTheirComments()
+    {
+        var oClientInfo = goSession();
+        mExec(oClientInfo, sRemoveSupport,
+            "INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode) VALUES (2612601, 'A-12601', 'Supportkunde')",
+            "INSERT INTO tdContacts (ContactID, AddressID, Matchcode) VALUES (2612601, 2612601, 'Herr Berg')",
+            "INSERT INTO tdSupportCaseStates VALUES (2612601, 'Offen 126'), (2612602, 'Erledigt 126')",
+            "INSERT INTO tdSupportCasePriorities VALUES (2612601, 'Hoch 126')",
+            "INSERT INTO tdSupportCategories (CategoryID, CategoryType, CategoryDesc) VALUES (2612601, 1, 'Hardware 126'), (2612602, 1, 'Software 126'), " +
+            "(2612603, 2, 'Drucker 126')",
+            "INSERT INTO tdSupportCases (CaseID, CaseNumber, CaseDesc, AddressID, ContactID, CaseState, CasePriority, Category1, Category2, HandlingUser, " +
+            "SupportQuestion, ProjectID, ChangeUser) VALUES " +
+            "(2612601, 'SC-12601', 'Drucker streikt', 2612601, 2612601, 2612601, 2612601, 2612601, 2612603, 'ADM', '<b>Papierstau</b>', 2612601, 'ADM'), " +
+            "(2612602, 'SC-12602', 'Netzteil defekt', 2612601, 2612601, 2612601, 2612601, 2612601, NULL, 'EMP', 'Kein Strom', 2612601, 'EMP'), " +
+            "(2612603, 'SC-12603', 'Update fehlt', 2612601, 2612601, 2612601, 0, 2612602, NULL, 'ADM', 'Version?', NULL, 'ADM'), " +
+            "(2612604, 'SC-12604', 'Erledigt', 2612601, 2612601, 2612602, 2612601, 2612602, NULL, 'ADM', '', 2612601, 'ADM')",
+            "INSERT INTO tdSupportCaseComments (CommentID, CaseID, AddressID, ContactID, CommentText, CreationDate) VALUES " +
+            "(2612601, 2612601, 2612601, 2612601, 'Techniker informiert', '2033-07-02 10:00'), (2612602, 2612601, NULL, NULL, 'Teil bestellt', '2033-07-03 09:00')");
+        try
+        {
+            const string sOpen = "<txtCaseState>2612601</txtCaseState>";
+            // Each priority a column (pri + its position by description), the total last.
+            var rs = ReportRows26Tests.mrsRun(oClientInfo, "StateCategory1", sOpen);
+            Assert.Equal("Hardware 126|2;Software 126|1;", msRows(rs, 0, "sumall"));
+            int lHigh = 0;
+            for (var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "PriorityID", "tdSupportCasePriorities", "", "", "PriorityDesc"); frs[0].lValue != 2612601; frs.MoveNext()) lHigh++;
+            Assert.Equal(new[] { "2", "0" }, gasColumn(rs, "pri" + lHigh));
+            // The reporting name's last digit picks the category type: type 2, with the cases of none.
+            Assert.Equal("|2;Drucker 126|1;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "StateCategory2", sOpen), 0, "sumall"));
+            Assert.Equal("Administrator|2;Employee|1;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "StateUser", sOpen), "HandlingUser", "sumall"));
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "SupportCaseList", sOpen + "<cboOrder>SC.CaseNumber</cboOrder>");
+            Assert.Equal("SC-12601|Herr Berg|Offen 126|&lt;b&gt;Papierstau&lt;/b&gt;;SC-12602|Herr Berg|Offen 126|Kein Strom;SC-12603|Herr Berg|Offen 126|Version?;",
+                msRows(rs, "CaseNumber", "Ansprechpartner", "CaseStateDesc", "SupportQuestion"));
+            Assert.Equal("SC-12601|Hardware 126;SC-12602|Hardware 126;SC-12604|Software 126;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "SupportProjectsList",
+                "<txtProjectID>2612601</txtProjectID><txtCasePriority>-1</txtCasePriority><cboOrderBy>sc.CaseNumber</cboOrderBy>"), "CaseNumber", "CategoryDesc"));
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "Comments", "<txtSupportCaseFromExt>SC-12601</txtSupportCaseFromExt><txtSupportCaseToExt>SC-12604</txtSupportCaseToExt><cboOrder>scc.CreationDate</cboOrder>");
+            Assert.Equal("SC-12601|A-12601|Herr Berg|Techniker informiert;SC-12601|||Teil bestellt;", msRows(rs, 0, 2, 4, 7));
+        }
+        finally { mExec(oClientInfo, sRemoveSupport); }
+    }
 }
