@@ -118,6 +118,7 @@ namespace SqlServer
 
         public override object ExecuteScalar()
         {
+            if (CommandType == CommandType.Text && CommandText.IndexOf('/') >= 0) using (var r = ExecuteReader()) return r.Read() ? r.GetValue(0) : null;
             if (CommandType != CommandType.StoredProcedure) return mRun(c => c.ExecuteScalar(), true);
             using (var r = ExecuteReader()) return mSetOutputs(r);
         }
@@ -126,7 +127,22 @@ namespace SqlServer
         {
             var names = new Dictionary<string, string>();
             var declared = ((StandInConnection)Connection).Declared;
-            return mRun(c => new StandInReader(c.ExecuteReader(behavior), names, declared, c.Transaction), false, names);
+            return mRun(c => new StandInReader(mExecute(c, behavior), names, declared, c.Transaction), false, names);
+        }
+
+        // A quotient's scale grows in PostgreSQL past what a decimal holds (rate/100 * value/100),
+        // where SQL Server cuts it to 38 digits: the numbers of a statement that divides come as text.
+        static NpgsqlDataReader mExecute(NpgsqlCommand c, CommandBehavior behavior)
+        {
+            if (c.CommandText.IndexOf('/') < 0) return c.ExecuteReader(behavior);
+            bool[] abText;
+            using (var s = c.ExecuteReader(CommandBehavior.SchemaOnly))
+            {
+                abText = Enumerable.Range(0, s.FieldCount).Select(i => s.GetDataTypeName(i) == "numeric").ToArray();
+                if (s.NextResult()) abText = new bool[0];
+            }
+            if (abText.Contains(true)) c.UnknownResultTypeList = abText;
+            return c.ExecuteReader(behavior);
         }
 
         // The first row of a procedure's result gives its output parameters, column by name.
@@ -293,6 +309,7 @@ namespace SqlServer
             foreach (DataRow row in t.Rows)
             {
                 row["ColumnName"] = GetName(Convert.ToInt32(row["ColumnOrdinal"]));
+                row["DataType"] = GetFieldType(Convert.ToInt32(row["ColumnOrdinal"]));
                 foreach (string c in new[] { "AllowDBNull", "IsReadOnly", "IsAutoIncrement", "IsLong", "IsKey", "IsUnique" })
                     if (t.Columns.Contains(c) && row[c] is DBNull) row[c] = c == "AllowDBNull";
                 // An unbounded text column is a long one, as SQL Server reports varchar(max).
@@ -312,10 +329,22 @@ namespace SqlServer
         public override bool Read() => moInner.Read();
         public override bool NextResult() => moInner.NextResult();
         public override void Close() { moInner.Close(); mEnd(); }
-        public override object GetValue(int i) => moInner.GetValue(i);
-        public override int GetValues(object[] values) => moInner.GetValues(values);
+        bool mbText(int i) => moInner.GetDataTypeName(i) == "numeric" && moInner.GetFieldType(i) == typeof(string);
+        public override object GetValue(int i) => mbText(i) && !moInner.IsDBNull(i) ? mdText(moInner.GetString(i)) : moInner.GetValue(i);
+        public override int GetValues(object[] values)
+        {
+            int n = Math.Min(values.Length, FieldCount);
+            for (int i = 0; i < n; i++) values[i] = GetValue(i);
+            return n;
+        }
+        // A number read as text: its decimals past the 20th dropped.
+        static decimal mdText(string s)
+        {
+            int lDot = s.IndexOf('.');
+            return decimal.Parse(lDot >= 0 && s.Length - lDot > 21 ? s.Substring(0, lDot + 21) : s, NumberStyles.Float, CultureInfo.InvariantCulture);
+        }
         public override bool IsDBNull(int i) => moInner.IsDBNull(i);
-        public override Type GetFieldType(int i) => moInner.GetFieldType(i);
+        public override Type GetFieldType(int i) => mbText(i) ? typeof(decimal) : moInner.GetFieldType(i);
         public override string GetDataTypeName(int i) => moInner.GetDataTypeName(i);
         public override IEnumerator GetEnumerator() => new DbEnumerator(this);
         // Typed getters convert, as the column types differ a little from SQL Server's.

@@ -247,4 +247,38 @@ public class ReportRows26CRM125126Tests
         }
         finally { mExec(oClientInfo, sRemoveSupport); }
     }
+    const string sRemoveOpps = "DELETE FROM tdSalesOpportunities WHERE OpportunityID BETWEEN 2612560 AND 2612569;" +
+        "DELETE FROM tdSalesOpportunityRatings WHERE RatingID = 2612561; DELETE FROM tdSalesOpportunitySalesPhases WHERE PhaseID = 2612561;" +
+        "DELETE FROM tdRepresentatives WHERE RepresentativeID = 2612561; DELETE FROM tdCustomers WHERE CustomerID = 2612561;" +
+        "DELETE FROM tdAddresses WHERE AddressID BETWEEN 2612560 AND 2612569";
+
+    // Two opportunities of customer K-12561, rated "Heiss 125" (80 %): an open one of 1000 in the
+    // offer phase (50 %), worth 400, and a completed one of 500 with no phase, worth 400 too.
+    [Fact]
+    public void OpportunityListsRateTheOpportunitiesOfAnAddress()
+    {
+        var oClientInfo = goSession();
+        mExec(oClientInfo, sRemoveOpps,
+            "INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode) VALUES (2612561, 'A-12561', 'Chancenkunde'), (2612562, 'A-12562', 'Vertreter Fuenf')",
+            "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (2612561, 'K-12561', 2612561)",
+            "INSERT INTO tdRepresentatives (RepresentativeID, AddressID, RepresentativeNumber) VALUES (2612561, 2612562, 'V-12561')",
+            "INSERT INTO tdSalesOpportunityRatings VALUES (2612561, 'Heiss 125', 80)",
+            "INSERT INTO tdSalesOpportunitySalesPhases VALUES (2612561, 'Angebot 125', 50, 50)",
+            "INSERT INTO tdSalesOpportunities (OpportunityID, OpportunityDesc, OpportunityDate, AddressID, CustomerID, RepresentativeID, OpportunityRating, " +
+            "SalesPhaseID, OrderSumInternal, Completed, DivisionNr) VALUES " +
+            "(2612561, 'Neue Halle', '2033-04-10', 2612561, 2612561, 2612561, 2612561, 2612561, 1000, 0, 1), " +
+            "(2612562, 'Dach', '2033-05-20', 2612561, 2612561, 2612561, 2612561, NULL, 500, -1, 1)");
+        try
+        {
+            const string sAddress = "<txtAddressFromExt>A-12561</txtAddressFromExt><txtAddressToExt>A-12561</txtAddressToExt>";
+            var rs = ReportRows26Tests.mrsRun(oClientInfo, "OppsList", sAddress + "<cboOrder>OpportunityDate</cboOrder>");
+            Assert.Equal("Neue Halle|V-12561|Vertreter Fuenf|1000|40|400|offen;Dach|V-12561|Vertreter Fuenf|500|80|400|erledigt;",
+                msRows(rs, "OpportunityDesc", "RepresentativeNumber", 10, "OrderSumInternal", 16, 17, "SalesState"));
+            Assert.Equal(new[] { "2033;4", "2033;5" }, System.Array.ConvertAll(gasColumn(rs, "RptGroupMonth"), x => x.Replace(" ", "")));
+            Assert.Equal("Neue Halle;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "OppsList", sAddress + "<cboOrder>OpportunityDate</cboOrder><cboCompleted>0</cboCompleted>"), "OpportunityDesc"));
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "Ratings", sAddress);
+            Assert.Equal("Neue Halle|Angebot 125|400|offen;Dach||400|erledigt;", msRows(rs, "OpportunityDesc", "PhaseDesc", "Evaluation", "SalesState"));
+        }
+        finally { mExec(oClientInfo, sRemoveOpps); }
+    }
 }
