@@ -248,12 +248,14 @@ public class ReportRows26CRM125126Tests
         finally { mExec(oClientInfo, sRemoveSupport); }
     }
     const string sRemoveOpps = "DELETE FROM tdSalesOpportunities WHERE OpportunityID BETWEEN 2612560 AND 2612569;" +
+        "DELETE FROM tdSalesOrderPos WHERE OrderID = 2612565; DELETE FROM tdSalesOrders WHERE OrderID = 2612565;" +
         "DELETE FROM tdSalesOpportunityRatings WHERE RatingID = 2612561; DELETE FROM tdSalesOpportunitySalesPhases WHERE PhaseID = 2612561;" +
         "DELETE FROM tdRepresentatives WHERE RepresentativeID = 2612561; DELETE FROM tdCustomers WHERE CustomerID = 2612561;" +
         "DELETE FROM tdAddresses WHERE AddressID BETWEEN 2612560 AND 2612569";
 
     // Two opportunities of customer K-12561, rated "Heiss 125" (80 %): an open one of 1000 in the
-    // offer phase (50 %), worth 400, and a completed one of 500 with no phase, worth 400 too.
+    // offer phase (50 %), worth 400, and a completed one of 500 with no phase, worth 400 too. The
+    // first became order AB-12565, its positions of product groups PGA (600) and PGB (400).
     [Fact]
     public void OpportunityListsRateTheOpportunitiesOfAnAddress()
     {
@@ -267,7 +269,12 @@ public class ReportRows26CRM125126Tests
             "INSERT INTO tdSalesOpportunities (OpportunityID, OpportunityDesc, OpportunityDate, AddressID, CustomerID, RepresentativeID, OpportunityRating, " +
             "SalesPhaseID, OrderSumInternal, Completed, DivisionNr) VALUES " +
             "(2612561, 'Neue Halle', '2033-04-10', 2612561, 2612561, 2612561, 2612561, 2612561, 1000, 0, 1), " +
-            "(2612562, 'Dach', '2033-05-20', 2612561, 2612561, 2612561, 2612561, NULL, 500, -1, 1)");
+            "(2612562, 'Dach', '2033-05-20', 2612561, 2612561, 2612561, 2612561, NULL, 500, -1, 1)",
+            "INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, AddressID, Matchcode, OrderState, DivisionNr) VALUES " +
+            "(2612565, 'AB-12565', 2, 2612561, 2612561, 'Chancenkunde', 1, 1)",
+            "INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosIndex, PosType, ProductGroup, InternalTurnover) VALUES (2612565, 2612565, 1, 1, 'PGA', 600), " +
+            "(2612566, 2612565, 2, 1, 'PGB', 400)",
+            "UPDATE tdSalesOpportunities SET OrderID = 2612565 WHERE OpportunityID = 2612561");
         try
         {
             const string sAddress = "<txtAddressFromExt>A-12561</txtAddressFromExt><txtAddressToExt>A-12561</txtAddressToExt>";
@@ -278,6 +285,10 @@ public class ReportRows26CRM125126Tests
             Assert.Equal("Neue Halle;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "OppsList", sAddress + "<cboOrder>OpportunityDate</cboOrder><cboCompleted>0</cboCompleted>"), "OpportunityDesc"));
             rs = ReportRows26Tests.mrsRun(oClientInfo, "Ratings", sAddress);
             Assert.Equal("Neue Halle|Angebot 125|400|offen;Dach||400|erledigt;", msRows(rs, "OpportunityDesc", "PhaseDesc", "Evaluation", "SalesState"));
+            // The order's product groups share the opportunity's worth by their turnover.
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "OpportunityProductGroup", sAddress + "<cboUseProductGroup>0</cboUseProductGroup>");
+            Assert.Equal("AB-12565|600|240;AB-12565|400|160;", msRows(rs, "OrderNumber", "hiddenEvaluation2", "Evaluation"));
+            Assert.Equal(new[] { "2033;4;PGA", "2033;4;PGB" }, System.Array.ConvertAll(gasColumn(rs, "RptGroup"), x => x.Replace(" ", "")));
         }
         finally { mExec(oClientInfo, sRemoveOpps); }
     }
