@@ -292,4 +292,36 @@ public class ReportRows26CRM125126Tests
         }
         finally { mExec(oClientInfo, sRemoveOpps); }
     }
+    const string sRemoveCycle = "DELETE FROM tdSalesOrders WHERE OrderID BETWEEN 2612570 AND 2612579;" +
+        "DELETE FROM tdCustomers WHERE CustomerID BETWEEN 2612570 AND 2612579; DELETE FROM tdRepresentatives WHERE RepresentativeID = 2612571;" +
+        "DELETE FROM tdAddresses WHERE AddressID BETWEEN 2612570 AND 2612579";
+
+    // Three customers of representative V-12571 who order every 30 days: K-12571 last ordered 50
+    // days ago (20 overdue), K-12572 10 days ago (not due), K-12573 100 days ago but is let wait
+    // till next week (its delay date).
+    [Fact]
+    public void CustomerOrderCycleListShowsTheCustomersOverdueForAnOrder()
+    {
+        var oClientInfo = goSession();
+        string Day(int n) => "'" + System.DateTime.Today.AddDays(n).ToString("yyyy-MM-dd") + "'";
+        mExec(oClientInfo, sRemoveCycle,
+            "INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode) VALUES (2612571, 'A-12571', 'Rhythmus Eins'), (2612572, 'A-12572', 'Rhythmus Zwei'), " +
+            "(2612573, 'A-12573', 'Rhythmus Drei'), (2612574, 'A-12574', 'Vertreter Sieben')",
+            "INSERT INTO tdRepresentatives (RepresentativeID, AddressID, RepresentativeNumber) VALUES (2612571, 2612574, 'V-12571')",
+            "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID, Representative, OrderCycle, OrderCycleDelayDate) VALUES " +
+            "(2612571, 'K-12571', 2612571, 2612571, 30, NULL), (2612572, 'K-12572', 2612572, 2612571, 30, NULL), (2612573, 'K-12573', 2612573, 2612571, 30, " + Day(7) + ")",
+            "INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, OrderDate, OrderState, DivisionNr) VALUES " +
+            "(2612571, 'AB-12571', 2, 2612571, " + Day(-50) + ", 1, 1), (2612572, 'AB-12572', 2, 2612572, " + Day(-10) + ", 1, 1), " +
+            "(2612573, 'AB-12573', 2, 2612573, " + Day(-100) + ", 1, 1), (2612574, 'AN-12574', 1, 2612571, " + Day(-5) + ", 1, 1)");
+        try
+        {
+            const string sRep = "<txtRepresentativeID>2612571</txtRepresentativeID><cboOrder>DelayDesc</cboOrder>";
+            // The offer of five days ago is no order (its type puts nothing out).
+            Assert.Equal("K-12571|V-12571|30|50|20;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "CustomerOrderCycleList", sRep), 1, 7, 9, 11, 12));
+            Assert.Equal("K-12573|70;K-12571|20;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "CustomerOrderCycleList", sRep + "<chkShowDelay>-1</chkShowDelay>"), 1, 12));
+            Assert.Equal("K-12573;K-12571;K-12572;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "CustomerOrderCycleList",
+                sRep + "<chkShowDelay>-1</chkShowDelay><chkShowAll>-1</chkShowAll>"), 1));
+        }
+        finally { mExec(oClientInfo, sRemoveCycle); }
+    }
 }
