@@ -112,6 +112,7 @@ public class ReportRows26CRM125126Tests
         finally { mExec(oClientInfo, sRemoveSales); }
     }
     const string sRemoveContacts = "DELETE FROM tdVisits WHERE VisitID BETWEEN 2612530 AND 2612549;" +
+        "DELETE FROM tdSalesContactProducts WHERE SalesContactID BETWEEN 2612530 AND 2612549;" +
         "DELETE FROM tdSalesContacts WHERE ContactID BETWEEN 2612530 AND 2612549;" +
         "DELETE FROM tdContacts WHERE ContactID BETWEEN 2612530 AND 2612549;" +
         "DELETE FROM tdSalesContactTypes WHERE TypeID BETWEEN 2612530 AND 2612549;" +
@@ -120,8 +121,9 @@ public class ReportRows26CRM125126Tests
         "DELETE FROM tdRepresentatives WHERE RepresentativeID = 2612541;" +
         "DELETE FROM tdAddresses WHERE AddressID BETWEEN 2612530 AND 2612549";
 
-    // Addresses A-12531 (two contacts in May 2033, one with its contact person), A-12532 (a visit
-    // of representative V-12541 in June) and A-12533 (no contact at all).
+    // Addresses A-12531 (two contacts in May 2033, one with its contact person), A-12532 (two
+    // visits of representative V-12541 in June, the second about product 2612521) and A-12533 (no
+    // contact at all).
     [Fact]
     public void ContactListsShowAnAddresssContactsVisitsAndTheAddressesWithout()
     {
@@ -137,24 +139,30 @@ public class ReportRows26CRM125126Tests
             "INSERT INTO tdSalesContacts (ContactID, ContactDate, ContactDesc, ContactType, ContactTopic, ContactResult, AddressID, ContactPartner, " +
             "RepresentativeID, UserName) VALUES (2612531, '2033-05-02', 'Angebot besprochen', 2612531, 2612531, 2612531, 2612531, 2612531, NULL, 'ADM'), " +
             "(2612532, '2033-05-09', 'Nachgefasst', 2612531, 2612531, 2612531, 2612531, NULL, NULL, 'ADM'), " +
-            "(2612533, '2033-06-01', 'Erstbesuch', 2612532, 2612531, 2612531, 2612532, NULL, 2612541, 'ADM')",
-            "INSERT INTO tdVisits (VisitID, SalesContactID, IsPlanned) VALUES (2612533, 2612533, 0)");
+            "(2612533, '2033-06-01', 'Erstbesuch', 2612532, 2612531, 2612531, 2612532, NULL, 2612541, 'ADM'), " +
+            "(2612534, '2033-06-10', 'Vorfuehrung', 2612532, 2612531, 2612531, 2612532, NULL, 2612541, 'ADM')",
+            "INSERT INTO tdVisits (VisitID, SalesContactID, IsPlanned) VALUES (2612533, 2612533, 0), (2612534, 2612534, 0)",
+            "INSERT INTO tdSalesContactProducts (SalesContactID, ProductID) VALUES (2612534, 2612521)");
         try
         {
             string sAddresses = "<cboUse>1</cboUse><txtAddressFromExt>A-12531</txtAddressFromExt><txtAddressToExt>A-12533</txtAddressToExt>";
             var rs = ReportRows26Tests.mrsRun(oClientInfo, "ContactsList", sAddresses + "<cboOrder>tdSalesContacts.ContactDate</cboOrder>");
-            Assert.Equal("A-12531|Angebot besprochen|Frau Meier|0431-1;A-12531|Nachgefasst||;A-12532|Erstbesuch||;", msRows(rs, "AddressNumber", "ContactDesc", "ContactPartnerMatchcode", "ContactPartnerPhoneNr"));
-            Assert.Equal(new[] { "Telefonat", "Telefonat", "Besuch" }, gasColumn(rs, "TypeDesc"));
-            Assert.Equal(new[] { "", "", "V-12541" }, gasColumn(rs, "RepresentativeNumber"));
+            Assert.Equal("A-12531|Angebot besprochen|Frau Meier|0431-1;A-12531|Nachgefasst||;A-12532|Erstbesuch||;A-12532|Vorfuehrung||;", msRows(rs, "AddressNumber", "ContactDesc", "ContactPartnerMatchcode", "ContactPartnerPhoneNr"));
+            Assert.Equal(new[] { "Telefonat", "Telefonat", "Besuch", "Besuch" }, gasColumn(rs, "TypeDesc"));
+            Assert.Equal(new[] { "", "", "V-12541", "V-12541" }, gasColumn(rs, "RepresentativeNumber"));
             rs = ReportRows26Tests.mrsRun(oClientInfo, "ContactsAddressList", "<txtAddressIDExt>A-12531</txtAddressIDExt><cboOrder>tdSalesContacts.ContactDate</cboOrder>");
             Assert.Equal("Angebot besprochen|Frau Meier|Administrator|Interesse;Nachgefasst||Administrator|Interesse;", msRows(rs, 2, 3, 4, 7));
-            // Without contacts: A-12533 at all, all three after the last contact.
+            // Without contacts: A-12533 at all, A-12531 and A-12533 in the days after June 1st.
             Assert.Equal("A-12533|Ohne Kontakt;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "NoContactsList", sAddresses + "<cboOrder>tdAddresses.AddressNumber</cboOrder>"), 1, 2));
-            Assert.Equal("A-12531;A-12532;A-12533;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "NoContactsList", sAddresses +
+            Assert.Equal("A-12531;A-12533;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "NoContactsList", sAddresses +
                 "<txtContactDateFrom>02.06.2033</txtContactDateFrom><cboOrder>tdAddresses.AddressNumber</cboOrder>"), 1));
-            // The representative's visits: the contact of type "Besuch" done at A-12532.
+            // The representative's visits (the contacts of type "Besuch"), all or those about the product.
             string sVisits = "<txtRepresentativeID>2612541</txtRepresentativeID><txtDateFrom>01.01.2033</txtDateFrom><txtDateTo>31.12.2033</txtDateTo>";
-            Assert.Equal("Erstbesuch|Besuch|Kontakt Zwei;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "SalesVisitsListRepresentative", sVisits + "<cboOrder>SC.ContactDate</cboOrder>"), 2, 5, 8));
+            Assert.Equal("Erstbesuch|Besuch|Kontakt Zwei;Vorfuehrung|Besuch|Kontakt Zwei;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "SalesVisitsListRepresentative",
+                sVisits + "<cboOrder>SC.ContactDate</cboOrder>"), 2, 5, 8));
+            Assert.Equal("Erstbesuch|Vertreter Vier|Kontakt Zwei;Vorfuehrung|Vertreter Vier|Kontakt Zwei;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "SalesVisitsList",
+                sVisits + "<cboOrder>SC.ContactDate</cboOrder>"), "Beschreibung", "Vertreter", 9));
+            Assert.Equal("Vorfuehrung;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "SalesVisitsList", sVisits + "<txtProductID>2612521</txtProductID>"), "Beschreibung"));
         }
         finally { mExec(oClientInfo, sRemoveContacts); }
     }
@@ -201,28 +209,31 @@ public class ReportRows26CRM125126Tests
         "DELETE FROM tdSupportCategories WHERE CategoryID BETWEEN 2612600 AND 2612699;" +
         "DELETE FROM tdSupportCaseStates WHERE CaseStateID BETWEEN 2612600 AND 2612699;" +
         "DELETE FROM tdSupportCasePriorities WHERE PriorityID = 2612601;" +
-        "DELETE FROM tdContacts WHERE ContactID = 2612601; DELETE FROM tdAddresses WHERE AddressID = 2612601";
+        "DELETE FROM tdContacts WHERE ContactID = 2612601; DELETE FROM tdSuppliers WHERE SupplierID = 2612601;" +
+        "DELETE FROM tdAddresses WHERE AddressID BETWEEN 2612601 AND 2612602";
 
     // 126: three open cases of address A-12601 (two of category "Hardware 126" with priority
     // "Hoch 126", one of "Software 126"; the first also of the type-2 category "Drucker 126"), and
-    // a closed one that the state filter leaves out; two comments on the first case.
+    // a closed one that the state filter leaves out; two comments on the first case. The first
+    // three are about products of supplier L-12601, the first two opened on July 1st 2033.
     [Fact]
     public void SupportListsCountOpenCasesPerCategoryAndUserAndListTheirComments()
     {
         var oClientInfo = goSession();
         mExec(oClientInfo, sRemoveSupport,
-            "INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode) VALUES (2612601, 'A-12601', 'Supportkunde')",
+            "INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode) VALUES (2612601, 'A-12601', 'Supportkunde'), (2612602, 'A-12602', 'Lieferant 126')",
+            "INSERT INTO tdSuppliers (SupplierID, SupplierNumber, AddressID) VALUES (2612601, 'L-12601', 2612602)",
             "INSERT INTO tdContacts (ContactID, AddressID, Matchcode) VALUES (2612601, 2612601, 'Herr Berg')",
             "INSERT INTO tdSupportCaseStates VALUES (2612601, 'Offen 126'), (2612602, 'Erledigt 126')",
             "INSERT INTO tdSupportCasePriorities VALUES (2612601, 'Hoch 126')",
             "INSERT INTO tdSupportCategories (CategoryID, CategoryType, CategoryDesc) VALUES (2612601, 1, 'Hardware 126'), (2612602, 1, 'Software 126'), " +
             "(2612603, 2, 'Drucker 126')",
             "INSERT INTO tdSupportCases (CaseID, CaseNumber, CaseDesc, AddressID, ContactID, CaseState, CasePriority, Category1, Category2, HandlingUser, " +
-            "SupportQuestion, ProjectID, ChangeUser) VALUES " +
-            "(2612601, 'SC-12601', 'Drucker streikt', 2612601, 2612601, 2612601, 2612601, 2612601, 2612603, 'ADM', '<b>Papierstau</b>', 2612601, 'ADM'), " +
-            "(2612602, 'SC-12602', 'Netzteil defekt', 2612601, 2612601, 2612601, 2612601, 2612601, NULL, 'EMP', 'Kein Strom', 2612601, 'EMP'), " +
-            "(2612603, 'SC-12603', 'Update fehlt', 2612601, 2612601, 2612601, 0, 2612602, NULL, 'ADM', 'Version?', NULL, 'ADM'), " +
-            "(2612604, 'SC-12604', 'Erledigt', 2612601, 2612601, 2612602, 2612601, 2612602, NULL, 'ADM', '', 2612601, 'ADM')",
+            "SupportQuestion, ProjectID, ChangeUser, SupplierID, CreationDate) VALUES " +
+            "(2612601, 'SC-12601', 'Drucker streikt', 2612601, 2612601, 2612601, 2612601, 2612601, 2612603, 'ADM', '<b>Papierstau</b>', 2612601, 'ADM', 2612601, '2033-07-01 08:00'), " +
+            "(2612602, 'SC-12602', 'Netzteil defekt', 2612601, 2612601, 2612601, 2612601, 2612601, NULL, 'EMP', 'Kein Strom', 2612601, 'EMP', 2612601, '2033-07-01 17:00'), " +
+            "(2612603, 'SC-12603', 'Update fehlt', 2612601, 2612601, 2612601, 0, 2612602, NULL, 'ADM', 'Version?', NULL, 'ADM', 2612601, '2033-07-05'), " +
+            "(2612604, 'SC-12604', 'Erledigt', 2612601, 2612601, 2612602, 2612601, 2612602, NULL, 'ADM', '', 2612601, 'ADM', 0, '2033-07-05')",
             "INSERT INTO tdSupportCaseComments (CommentID, CaseID, AddressID, ContactID, CommentText, CreationDate) VALUES " +
             "(2612601, 2612601, 2612601, 2612601, 'Techniker informiert', '2033-07-02 10:00'), (2612602, 2612601, NULL, NULL, 'Teil bestellt', '2033-07-03 09:00')");
         try
@@ -242,6 +253,11 @@ public class ReportRows26CRM125126Tests
                 msRows(rs, "CaseNumber", "Ansprechpartner", "CaseStateDesc", "SupportQuestion"));
             Assert.Equal("SC-12601|Hardware 126;SC-12602|Hardware 126;SC-12604|Software 126;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "SupportProjectsList",
                 "<txtProjectID>2612601</txtProjectID><txtCasePriority>-1</txtCasePriority><cboOrderBy>sc.CaseNumber</cboOrderBy>"), "CaseNumber", "CategoryDesc"));
+            // The supplier's cases opened on a day, or of a category.
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "SupportSuppliersList", "<txtCreationDateFrom>01.07.2033</txtCreationDateFrom><txtCreationDateTo>01.07.2033</txtCreationDateTo>");
+            Assert.Equal("L-12601|Lieferant 126|2;", msRows(rs, 1, 2, "sumall"));
+            Assert.Equal(new[] { "2" }, gasColumn(rs, "pri" + lHigh));
+            Assert.Equal("L-12601|1;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "SupportSuppliersList", "<txtCategory1>2612602</txtCategory1>"), 1, "sumall"));
             rs = ReportRows26Tests.mrsRun(oClientInfo, "Comments", "<txtSupportCaseFromExt>SC-12601</txtSupportCaseFromExt><txtSupportCaseToExt>SC-12604</txtSupportCaseToExt><cboOrder>scc.CreationDate</cboOrder>");
             Assert.Equal("SC-12601|A-12601|Herr Berg|Techniker informiert;SC-12601|||Teil bestellt;", msRows(rs, 0, 2, 4, 7));
         }
