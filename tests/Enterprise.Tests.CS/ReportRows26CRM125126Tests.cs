@@ -31,6 +31,7 @@ public class ReportRows26CRM125126Tests
 
     const string sRemoveSales = "DELETE FROM tdStatSalesDetail WHERE StatID BETWEEN 2612500 AND 2612599;" +
         "DELETE FROM tdStatSalesRepresentatives WHERE RepresentativeID BETWEEN 2612500 AND 2612599;" +
+        "DELETE FROM tdBudgetSalesRepresentatives WHERE RepresentativeID BETWEEN 2612500 AND 2612599;" +
         "DELETE FROM tdStatSalesRepresentativeGroups WHERE RepresentativeGroup = 'RG125';" +
         "DELETE FROM tdRepresentativeGroups WHERE RepresentativeGroupName = 'RG125';" +
         "DELETE FROM tdStatSalesCustomers WHERE CustomerID BETWEEN 2612500 AND 2612599;" +
@@ -74,6 +75,8 @@ public class ReportRows26CRM125126Tests
             "(2612505, 2033001, '2033-01-10', 2612511, 2612522, 2612501, 'KG125A', 'PG125', 'RG125', 1, 2, 9, 999, 99)",
             "INSERT INTO tdStatSalesRepresentatives (RepresentativeID, SalesPeriod, DivisionNr, Quantity, Turnover, Revenue) VALUES " +
             "(2612501, 2033001, 1, 2, 100, 40), (2612501, 2033002, 1, 1, 50, 20), (2612501, 2033003, 1, 3, 120, 45), (2612502, 2033001, 1, 5, 80, 10)",
+            "INSERT INTO tdBudgetSalesRepresentatives (RepresentativeID, SalesPeriod, DivisionNr, QuantityBudget, TurnoverBudget, RevenueBudget) VALUES " +
+            "(2612501, 2033001, 1, 2, 150, 50), (2612501, 2033002, 1, 2, 150, 50)",
             "INSERT INTO tdStatSalesRepresentativeGroups (RepresentativeGroup, SalesPeriod, DivisionNr, Quantity, Turnover, Revenue) VALUES " +
             "('RG125', 2033001, 1, 7, 180, 50), ('RG125', 2033002, 1, 1, 50, 20), ('RG125', 2033003, 1, 3, 120, 45)");
         try
@@ -92,10 +95,17 @@ public class ReportRows26CRM125126Tests
             // The user's own customers (the employee's representative 1), whoever sold to them; last year beside.
             Assert.Equal("P-12521|5|220;P-12522|6|130;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "MyCustomerProdTurnover", sDialog + "<cboOrder>MIN(ProductNumber)</cboOrder>"), 1, 4, 5));
             Assert.Equal("K-12511|150|70;K-12512|200|;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "MyCustomersTurnover", sDialog + "<cboOrder>CustomerNumber</cboOrder>"), 1, 8, 9));
+            // A user who is no representative's employee has no customers of his own.
+            mExec(oClientInfo, "DELETE FROM tdEmployees WHERE EmployeeID = 2612501");
+            string sNone = "";
+            Assert.Equal(0, goReport(oClientInfo, "MyCustomersTurnover").glGetRptPageCount(oClientInfo, "<DlgParams>" + sDialog + "</DlgParams>", ref sNone));
             // Both representatives, their group, its customers and products, and their commission
             // (5 % of the turnover, 10 % of the revenue).
             string sBoth = sDialog + "<txtRepresentativeFromExt>V-12501</txtRepresentativeFromExt><txtRepresentativeToExt>V-12502</txtRepresentativeToExt>";
             Assert.Equal("V-12501|270;V-12502|80;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRep", sBoth + "<cboOrder>RepresentativeNumber</cboOrder>"), 1, 4));
+            // Against the budget (300 for representative 1, none for 2), in per cent.
+            Assert.Equal("V-12501|270|300|90;V-12502|80||;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRep", sBoth.Replace("<cboCompareValues>0", "<cboCompareValues>2") +
+                "<cboCompareMode>1</cboCompareMode><cboOrder>RepresentativeNumber</cboOrder>"), 1, "SumTurnover", "SumTurnoverBudget", "CompTurnover"));
             Assert.Equal("V-12501|270|13.5;V-12502|10|1;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "CommisionsList", sBoth), 0, 7, 9));
             Assert.Equal("RG125|11|350|115;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepG", sDialog + "<cboOrder>p.RepresentativeGroupName</cboOrder>"), 1, 3, 4, 5));
             Assert.Equal("2033001|180;2033002|50;2033003|120;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepGPer", sGroup), 0, 3).Substring(0, 35));
