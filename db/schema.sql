@@ -3073,6 +3073,33 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('SmartReports', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.SmartReportNew', NULL, NULL, NULL, 0, 0);
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('EntityDelete', 'SmartReports', 2, 1, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.SmartReportDelete');
+-- A report's texts per division and language added before and after a printed order's footer (the
+-- business objects SalesOrder / PurchaseOrder, data source type 4; a purchase order falls back to
+-- division 0), whether combinations are resolved, and the PDF's background/append documents (066).
+-- Report 26610001 prints sales order 6601 (txtOrderID of its position block) with those texts.
+CREATE TABLE IF NOT EXISTS tdSmartReportDocuments (SmartReportID integer NOT NULL DEFAULT 0, LanguageID varchar(10), DivisionNr integer NOT NULL DEFAULT 0,
+  AddFooterTextPre text, AddFooterText text, ResolveCombinations smallint NOT NULL DEFAULT 0, OrderCarrierText text,
+  PDFBackGroundDoc integer NOT NULL DEFAULT 0, PDFAppendDoc integer NOT NULL DEFAULT 0, PDFBackGroundDocFirstPage integer NOT NULL DEFAULT 0);
+INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, ReportName) VALUES (26610001, 'Auftrag 26g', 210, 297, 'Order26g'),
+  (26610002, 'Leads 26g', 210, 297, 'Leads26g') ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportSections (SectionID, ReportID, SectionDesc, SectionHeight, PosIndex, SectionType, ParentSectionID, DataSource, IsMainDataSource, GUID) VALUES
+  (26610011, 26610001, 'Auftrag', 0, 1, 5, 0, '4;SalesOrder', -1, 'sr-26610011'), (26610012, 26610001, 'Kopf', 12, 1, 7, 26610011, NULL, 0, 'sr-26610012'),
+  (26610021, 26610002, 'Leads', 0, 1, 5, 0, '2;Leadlists', -1, 'sr-26610021'), (26610022, 26610002, 'Filter', 10, 1, 6, 26610021, NULL, 0, 'sr-26610022'),
+  (26610023, 26610002, 'Zeile', 6, 2, 7, 26610021, NULL, 0, 'sr-26610023') ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldLeft, FieldWidth, FieldHeight, FieldDesc) VALUES
+  (26610011, 26610012, 2, 0, 0, 40, 6, 'Auftragsnummer'), (26610012, 26610012, 2, 6, 0, 150, 6, 'Fußtext'),
+  (26610021, 26610022, 2604, 0, 0, 150, 10, 'Filter'), (26610022, 26610023, 2, 0, 0, 40, 6, 'Leadnummer') ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) SELECT * FROM (VALUES (26610011, 'DataField', 'OrderNumber'),
+  (26610012, 'DataField', 'FooterText'), (26610022, 'DataField', 'Leadnummer')) v(a, b, c)
+  WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportFieldProperties WHERE FieldID IN (26610011, 26610012, 26610022));
+INSERT INTO tdSmartReportDocuments (SmartReportID, LanguageID, DivisionNr, AddFooterTextPre, AddFooterText)
+  SELECT * FROM (VALUES (26610001, 'D', 0, 'Vorab 26g', 'Zahlbar sofort 26g'), (26610001, 'E', 0, 'Advance 26g', 'Payable 26g')) v(a, b, c, d, e)
+  WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportDocuments WHERE SmartReportID = 26610001);
+-- 070's data source dialog field prints the dialog of its position block's report data source:
+-- the template that tsReportingPageDialogs names for the report (under ie50/), with the values
+-- the block's data source got (report 26610002: the lead lists' state filter).
+CREATE TABLE IF NOT EXISTS tsReportingPageDialogs (ReportingName varchar(100) PRIMARY KEY, TemplateName varchar(255));
+INSERT INTO tsReportingPageDialogs (ReportingName, TemplateName) VALUES ('Leadlists', 'system/reports/leadlists.xml') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 116 PPS orders (positions as a tree over ParentPosID, states), work plans and their positions
@@ -3400,7 +3427,7 @@ INSERT INTO tdOrderNumberRanges (NumberRange, NumberInitials, DelimiterChar) VAL
   ('SalesDelivery', 'LS', '-'), ('SalesInvoice', 'RE', '-') ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdSalesOrders (OrderID integer PRIMARY KEY, TourID integer, SalesDistrictID integer, OrderTypeInitials varchar(10),
   CustomerGroup varchar(50), ProspectID integer NOT NULL DEFAULT 0, CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0,
-  Country varchar(10), OrderSource varchar(50), ValidTo timestamp, Street varchar(100), PostalCode varchar(20), City varchar(100));
+  Country varchar(10), OrderSource varchar(50), ValidTo timestamp, Street varchar(100), PostalCode varchar(20), City varchar(100), FooterText text);
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS OrderNumber varchar(50), ADD COLUMN IF NOT EXISTS OrderType integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CustomerNumber varchar(50), ADD COLUMN IF NOT EXISTS Matchcode varchar(100), ADD COLUMN IF NOT EXISTS Name1 varchar(255),
@@ -5380,6 +5407,40 @@ INSERT INTO tsTempPPSPlanning (EntryID, UserInitials, PPSOrderID, AllocDesc, All
 -- An entry of PPS order 9602 already worked on.
 INSERT INTO tsTempPPSPlanning (EntryID, UserInitials, PPSOrderID, AllocDesc, AllocFrom, AllocTo, AllocAmount, IsReadOnly) VALUES
   (11503, 'ADM', 9602, 'Montage', '2026-03-03 08:00', '2026-03-03 09:00', 3600, 1) ON CONFLICT DO NOTHING;
+-- The boards' planned times of a PPS order position per work process, the times booked on it in
+-- PPS journals, resource groups (a comprehensive survey one names its group on a bar). Issue 26:
+-- board PPSWorkProcesses of order PA-26g1 (AG-26g1 half done, AG-26g2 overbooked); planning
+-- entries of its work plan positions on group 26610001 (comprehensive) and resource 26610001.
+CREATE TABLE IF NOT EXISTS tdPPSOrderPosTimes (PPSOrderPosTimeID integer PRIMARY KEY, PPSOrderPosID integer NOT NULL DEFAULT 0,
+  WorkProcessID integer NOT NULL DEFAULT 0, BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSJournalTimes (PPSJournalTimeID integer PRIMARY KEY, PPSOrderPosID integer NOT NULL DEFAULT 0,
+  BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdResourceGroups (ResourceGroupID integer PRIMARY KEY, ResourceGroupDesc varchar(255),
+  IsComprehensiveSurvey smallint NOT NULL DEFAULT 0);
+ALTER TABLE tdPPSOrderWorkplanPositions ADD COLUMN IF NOT EXISTS WorkProcessID integer NOT NULL DEFAULT 0;
+INSERT INTO tsPlanningTables (TableName, TableDesc, BusinessComponent, BusinessTaskFullName) VALUES ('PPSWorkProcesses', 'Arbeitsgänge',
+  'dorrador.BusinessTasks.Reporting.PlanningTable', 'dorrador.BusinessTasks.Reporting.PlanningTable.PPSWorkProcessesTable') ON CONFLICT DO NOTHING;
+INSERT INTO tdPPSOrders (PPSOrderID, PPSOrderNumber) VALUES (26610001, 'PA-26g1') ON CONFLICT DO NOTHING;
+INSERT INTO tdPPSOrderPositions (PPSOrderPosID, PPSOrderID, PosIndex, ComponentPosTypeID) VALUES (26610001, 26610001, 1, 3),
+  (26610002, 26610001, 2, 3), (26610003, 26610001, 3, 3) ON CONFLICT DO NOTHING;
+INSERT INTO tdWorkProcesses (WorkProcessID, WorkProcessNumber, Name1) VALUES (26610001, 'AG-26g1', 'Fräsen 26g'),
+  (26610002, 'AG-26g2', 'Bohren 26g') ON CONFLICT DO NOTHING;
+INSERT INTO tdPPSOrderWorkplans (PPSOrderWorkplanID, PPSOrderID, StartDate, EndDate) VALUES (26610001, 26610001, '2037-06-01 08:00', '2037-06-02 12:00')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdPPSOrderWorkplanPositions (PPSOrderWorkplanPosID, PPSOrderWorkplanID, PPSOrderPosID, WorkProcessID, TimeTypeID, ResourceGroupID, ResourceID,
+  StartDate, EndDate) VALUES (26610001, 26610001, 26610001, 26610001, 1, 26610001, 0, '2037-06-01 08:00', '2037-06-01 12:00'),
+  (26610002, 26610001, 26610002, 26610001, 2, 26610002, 26610001, '2037-06-01 12:00', '2037-06-01 16:00'),
+  (26610003, 26610001, 26610003, 26610002, 2, 0, 0, '2037-06-02 08:00', '2037-06-02 12:00') ON CONFLICT DO NOTHING;
+INSERT INTO tdPPSOrderPosTimes (PPSOrderPosTimeID, PPSOrderPosID, WorkProcessID, BaseTimeValue) VALUES (26610001, 26610001, 26610001, 3600),
+  (26610002, 26610002, 26610001, 3600), (26610003, 26610003, 26610002, 1000) ON CONFLICT DO NOTHING;
+INSERT INTO tdPPSJournalTimes (PPSJournalTimeID, PPSOrderPosID, BaseTimeValue) VALUES (26610001, 26610001, 1800), (26610002, 26610002, 1800),
+  (26610003, 26610003, 3000) ON CONFLICT DO NOTHING;
+INSERT INTO tdResourceGroups (ResourceGroupID, ResourceGroupDesc, IsComprehensiveSurvey) VALUES (26610001, 'Fräsgruppe 26g', -1),
+  (26610002, 'Bohrgruppe 26g', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdResources (ResourceID, ResourceDesc) VALUES (26610001, 'Bohrer 26g') ON CONFLICT DO NOTHING;
+INSERT INTO tsTempPPSPlanning (EntryID, UserInitials, PPSOrderID, PPSOrderWorkplanPosID, AllocDesc, AllocFrom, AllocTo, ResourceGroupID, ResourceID) VALUES
+  (26610001, 'ADM', 26610001, 26610001, 'Fräsen', '2037-06-01 08:00', '2037-06-01 12:00', 26610001, 0),
+  (26610002, 'ADM', 26610001, 26610002, 'Bohren', '2037-06-01 12:00', '2037-06-01 16:00', 26610002, 26610001) ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 038 jobs: a production order made from a sales order position (released bill 9384 of product

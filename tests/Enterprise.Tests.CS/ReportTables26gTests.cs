@@ -1,0 +1,99 @@
+using System;
+using System.IO;
+using System.Text;
+using System.Web;
+using static TestSession;
+using dorrador.BusinessTasks.Reporting.PlanningTable;
+using dorrador.FrontendSystem.AspReports;
+using dorrador.Sys.Data;
+using Xunit;
+
+// Issue 26's report tables: a SmartReport printing a sales order (business object) with the report's
+// footer texts per language (tdSmartReportDocuments), 070's data source dialog field with the
+// template of its report data source (tsReportingPageDialogs), and 115's planning boards reading
+// planned and booked times (tdPPSOrderPosTimes, tdPPSJournalTimes) and resource groups.
+public class ReportTables26gTests
+{
+    static string msPrint(ClientInfo oClientInfo, int lReportID)
+    {
+        var oReport = new SmartReport();
+        Assert.True(oReport.bInitReport(oClientInfo, lReportID, false), oClientInfo.oErrors.sErrText());
+        return oReport.gsGetHTML(true);
+    }
+
+    [Fact]
+    public void OrderReportAddsTheFooterTextsOfTheOrdersLanguageAndWantsAnOrderID()
+    {
+        var oClientInfo = goSession();
+        try
+        {
+            ClientValues.gbSetClientValue(oClientInfo, "SmartReportDataParams_26610011", "<DlgParams><txtOrderID>6601</txtOrderID></DlgParams>");
+            string sHtml = msPrint(oClientInfo, 26610001);
+            Assert.Contains("AB-6601", sHtml);
+            Assert.Matches("Vorab 26g(?:(?!Vorab).)*Zahlbar sofort 26g", sHtml.Replace("\n", " "));
+            Assert.DoesNotContain("Payable 26g", sHtml);
+
+            oClientInfo.oErrors.bClear();
+            ClientValues.gbSetClientValue(oClientInfo, "SmartReportDataParams_26610011", "<DlgParams></DlgParams>");
+            Assert.DoesNotContain("AB-6601", msPrint(oClientInfo, 26610001));
+            Assert.Contains("Beleg-ID fehlt", oClientInfo.oErrors.sErrText());
+        }
+        finally
+        {
+            ClientValues.gbSetClientValue(oClientInfo, "SmartReportDataParams_26610011", "");
+            oClientInfo.oErrors.bClear();
+        }
+    }
+
+    [Fact]
+    public void DataSourceDialogFieldShowsTheReportDialogWithTheBlocksValues()
+    {
+        var oClientInfo = goSession();
+        oClientInfo.sAppPath = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web"));
+        try
+        {
+            ClientValues.gbSetClientValue(oClientInfo, "SmartReportDataParams_26610021", "<DlgParams><txtLeadState>2</txtLeadState></DlgParams>");
+            string sHtml = msPrint(oClientInfo, 26610002);
+            Assert.Matches("Status</td><td[^>]*>2</td>", sHtml);
+            Assert.Contains("Lead von", sHtml);
+            Assert.Contains("L-0002", sHtml);
+            Assert.DoesNotContain("L-0001", sHtml);
+        }
+        finally
+        {
+            ClientValues.gbSetClientValue(oClientInfo, "SmartReportDataParams_26610021", "");
+        }
+    }
+
+    [Fact]
+    public void PlanningBoardsShowBookedAgainstPlannedTimeAndTheResourceGroup()
+    {
+        var oClientInfo = goSession();
+        var dtWeek = new DateTime(2037, 6, 1);
+        var oTable = PlanningTable.goGetPlanningTableObject(oClientInfo, "PPSWorkProcesses");
+        Assert.True(oTable.gbInit(oClientInfo, "PPSWorkProcesses", null));
+        Assert.Equal("", oTable.gsGetRowIDs(oClientInfo, "week", dtWeek, "")); // no main order: no rows
+
+        // The board's dialog parameters, as its page posts them.
+        oClientInfo.oSessionCache.gbSetValue("General", "RequestInputStream", "Object",
+            new MemoryStream(Encoding.UTF8.GetBytes("<Params><DlgParams><txtMainPPSOrderID>26610001</txtMainPPSOrderID></DlgParams></Params>")));
+        try
+        {
+            Assert.True(oTable.gbInit(oClientInfo, "PPSWorkProcesses", new HttpRequest("", "http://127.0.0.1/", "")));
+        }
+        finally
+        {
+            oClientInfo.oSessionCache.gbSetValue("General", "RequestInputStream", "Object", null);
+        }
+        Assert.Equal("26610001;26610002", oTable.gsGetRowIDs(oClientInfo, "week", dtWeek, ""));
+        string[] asBar = oTable.gsGetBarParameter(oClientInfo, "week", dtWeek, "26610001", 1000).Split(';');
+        Assert.Equal("Fräsen 26g", asBar[1]);
+        Assert.Equal("50", asBar[5]); // 3600 s booked of 7200 s planned
+        Assert.Equal("100", oTable.gsGetBarParameter(oClientInfo, "week", dtWeek, "26610002", 1000).Split(';')[5]); // overbooked
+
+        var oOverview = PlanningTable.goGetPlanningTableObject(oClientInfo, "PPSPlanningOverviewDetails");
+        Assert.True(oOverview.gbInit(oClientInfo, "PPSPlanningOverviewDetails", null));
+        Assert.Equal("Rüstzeit(Fräsgruppe 26g)", oOverview.gsGetBarParameter(oClientInfo, "day", dtWeek, "26610001", 1500).Split(';')[1]);
+        Assert.Equal("Stückzeit(Bohrer 26g)", oOverview.gsGetBarParameter(oClientInfo, "day", dtWeek, "26610002", 1500).Split(';')[1]);
+    }
+}
