@@ -5418,23 +5418,36 @@ CREATE TABLE IF NOT EXISTS tdPPSJournalTimes (PPSJournalTimeID integer PRIMARY K
 CREATE TABLE IF NOT EXISTS tdResourceGroups (ResourceGroupID integer PRIMARY KEY, ResourceGroupDesc varchar(255),
   IsComprehensiveSurvey smallint NOT NULL DEFAULT 0);
 ALTER TABLE tdPPSOrderWorkplanPositions ADD COLUMN IF NOT EXISTS WorkProcessID integer NOT NULL DEFAULT 0;
+-- The order boards (main orders of the division, the sub-orders of a main order, an order's
+-- positions in their order with their work plan positions) weigh the booked time of each position
+-- by its planned duration; PA-26g2 is a sub-order of PA-26g1, half booked.
+ALTER TABLE tdPPSOrders ADD COLUMN IF NOT EXISTS ParentPPSOrderID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS MainPPSOrderID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdPPSOrderPositions ADD COLUMN IF NOT EXISTS PosQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderPosIndex integer NOT NULL DEFAULT 0;
 INSERT INTO tsPlanningTables (TableName, TableDesc, BusinessComponent, BusinessTaskFullName) VALUES ('PPSWorkProcesses', 'Arbeitsgänge',
-  'dorrador.BusinessTasks.Reporting.PlanningTable', 'dorrador.BusinessTasks.Reporting.PlanningTable.PPSWorkProcessesTable') ON CONFLICT DO NOTHING;
-INSERT INTO tdPPSOrders (PPSOrderID, PPSOrderNumber) VALUES (26610001, 'PA-26g1') ON CONFLICT DO NOTHING;
-INSERT INTO tdPPSOrderPositions (PPSOrderPosID, PPSOrderID, PosIndex, ComponentPosTypeID) VALUES (26610001, 26610001, 1, 3),
-  (26610002, 26610001, 2, 3), (26610003, 26610001, 3, 3) ON CONFLICT DO NOTHING;
+  'dorrador.BusinessTasks.Reporting.PlanningTable', 'dorrador.BusinessTasks.Reporting.PlanningTable.PPSWorkProcessesTable'),
+  ('PPSOrders', 'Produktionsaufträge', 'dorrador.BusinessTasks.Reporting.PlanningTable', 'dorrador.BusinessTasks.Reporting.PlanningTable.PPSOrderMainTable'),
+  ('PPSSubOrders', 'Unteraufträge', 'dorrador.BusinessTasks.Reporting.PlanningTable', 'dorrador.BusinessTasks.Reporting.PlanningTable.PPSProductionOrderTable'),
+  ('PPSOrderPositions', 'Auftragspositionen', 'dorrador.BusinessTasks.Reporting.PlanningTable', 'dorrador.BusinessTasks.Reporting.PlanningTable.PPSOrderWithWorkProcesses')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdPPSOrders (PPSOrderID, PPSOrderNumber, DivisionNr, ParentPPSOrderID, MainPPSOrderID) VALUES (26610001, 'PA-26g1', 1, 0, 0),
+  (26610002, 'PA-26g2', 1, 26610001, 26610001) ON CONFLICT DO NOTHING;
+INSERT INTO tdPPSOrderPositions (PPSOrderPosID, PPSOrderID, PosIndex, OrderPosIndex, ComponentPosTypeID, DescriptionText) VALUES
+  (26610001, 26610001, 1, 3, 3, 'Fräsen vor'), (26610002, 26610001, 2, 2, 3, 'Fräsen nach'), (26610003, 26610001, 3, 1, 3, 'Bohren'),
+  (26610004, 26610002, 1, 1, 3, 'Montage') ON CONFLICT DO NOTHING;
 INSERT INTO tdWorkProcesses (WorkProcessID, WorkProcessNumber, Name1) VALUES (26610001, 'AG-26g1', 'Fräsen 26g'),
   (26610002, 'AG-26g2', 'Bohren 26g') ON CONFLICT DO NOTHING;
-INSERT INTO tdPPSOrderWorkplans (PPSOrderWorkplanID, PPSOrderID, StartDate, EndDate) VALUES (26610001, 26610001, '2037-06-01 08:00', '2037-06-02 12:00')
-  ON CONFLICT DO NOTHING;
+INSERT INTO tdPPSOrderWorkplans (PPSOrderWorkplanID, PPSOrderID, StartDate, EndDate) VALUES (26610001, 26610001, '2037-06-01 08:00', '2037-06-02 12:00'),
+  (26610002, 26610002, '2037-06-03 08:00', '2037-06-03 12:00') ON CONFLICT DO NOTHING;
 INSERT INTO tdPPSOrderWorkplanPositions (PPSOrderWorkplanPosID, PPSOrderWorkplanID, PPSOrderPosID, WorkProcessID, TimeTypeID, ResourceGroupID, ResourceID,
-  StartDate, EndDate) VALUES (26610001, 26610001, 26610001, 26610001, 1, 26610001, 0, '2037-06-01 08:00', '2037-06-01 12:00'),
-  (26610002, 26610001, 26610002, 26610001, 2, 26610002, 26610001, '2037-06-01 12:00', '2037-06-01 16:00'),
-  (26610003, 26610001, 26610003, 26610002, 2, 0, 0, '2037-06-02 08:00', '2037-06-02 12:00') ON CONFLICT DO NOTHING;
+  StartDate, EndDate, Duration) VALUES (26610001, 26610001, 26610001, 26610001, 1, 26610001, 0, '2037-06-01 08:00', '2037-06-01 12:00', 14400),
+  (26610002, 26610001, 26610002, 26610001, 2, 26610002, 26610001, '2037-06-01 12:00', '2037-06-01 16:00', 14400),
+  (26610003, 26610001, 26610003, 26610002, 2, 0, 0, '2037-06-02 08:00', '2037-06-02 12:00', 14400),
+  (26610004, 26610002, 26610004, 0, 2, 0, 0, '2037-06-03 08:00', '2037-06-03 12:00', 14400) ON CONFLICT DO NOTHING;
 INSERT INTO tdPPSOrderPosTimes (PPSOrderPosTimeID, PPSOrderPosID, WorkProcessID, BaseTimeValue) VALUES (26610001, 26610001, 26610001, 3600),
   (26610002, 26610002, 26610001, 3600), (26610003, 26610003, 26610002, 1000) ON CONFLICT DO NOTHING;
 INSERT INTO tdPPSJournalTimes (PPSJournalTimeID, PPSOrderPosID, BaseTimeValue) VALUES (26610001, 26610001, 1800), (26610002, 26610002, 1800),
-  (26610003, 26610003, 3000) ON CONFLICT DO NOTHING;
+  (26610003, 26610003, 3000), (26610004, 26610004, 7200) ON CONFLICT DO NOTHING;
 INSERT INTO tdResourceGroups (ResourceGroupID, ResourceGroupDesc, IsComprehensiveSurvey) VALUES (26610001, 'Fräsgruppe 26g', -1),
   (26610002, 'Bohrgruppe 26g', 0) ON CONFLICT DO NOTHING;
 INSERT INTO tdResources (ResourceID, ResourceDesc) VALUES (26610001, 'Bohrer 26g') ON CONFLICT DO NOTHING;

@@ -65,6 +65,21 @@ public class ReportTables26gTests
         }
     }
 
+    // A board with the dialog parameters its page posts.
+    static void mInit(ClientInfo oClientInfo, PlanningTable oTable, string sTableName, string sParams)
+    {
+        oClientInfo.oSessionCache.gbSetValue("General", "RequestInputStream", "Object",
+            new MemoryStream(Encoding.UTF8.GetBytes("<Params><DlgParams>" + sParams + "</DlgParams></Params>")));
+        try
+        {
+            Assert.True(oTable.gbInit(oClientInfo, sTableName, new HttpRequest("", "http://127.0.0.1/", "")));
+        }
+        finally
+        {
+            oClientInfo.oSessionCache.gbSetValue("General", "RequestInputStream", "Object", null);
+        }
+    }
+
     [Fact]
     public void PlanningBoardsShowBookedAgainstPlannedTimeAndTheResourceGroup()
     {
@@ -74,22 +89,34 @@ public class ReportTables26gTests
         Assert.True(oTable.gbInit(oClientInfo, "PPSWorkProcesses", null));
         Assert.Equal("", oTable.gsGetRowIDs(oClientInfo, "week", dtWeek, "")); // no main order: no rows
 
-        // The board's dialog parameters, as its page posts them.
-        oClientInfo.oSessionCache.gbSetValue("General", "RequestInputStream", "Object",
-            new MemoryStream(Encoding.UTF8.GetBytes("<Params><DlgParams><txtMainPPSOrderID>26610001</txtMainPPSOrderID></DlgParams></Params>")));
-        try
-        {
-            Assert.True(oTable.gbInit(oClientInfo, "PPSWorkProcesses", new HttpRequest("", "http://127.0.0.1/", "")));
-        }
-        finally
-        {
-            oClientInfo.oSessionCache.gbSetValue("General", "RequestInputStream", "Object", null);
-        }
+        mInit(oClientInfo, oTable, "PPSWorkProcesses", "<txtMainPPSOrderID>26610001</txtMainPPSOrderID>");
         Assert.Equal("26610001;26610002", oTable.gsGetRowIDs(oClientInfo, "week", dtWeek, ""));
         string[] asBar = oTable.gsGetBarParameter(oClientInfo, "week", dtWeek, "26610001", 1000).Split(';');
         Assert.Equal("Fräsen 26g", asBar[1]);
         Assert.Equal("50", asBar[5]); // 3600 s booked of 7200 s planned
         Assert.Equal("100", oTable.gsGetBarParameter(oClientInfo, "week", dtWeek, "26610002", 1000).Split(';')[5]); // overbooked
+
+        // The order boards: main order PA-26g1 with its sub-order PA-26g2, each bar weighing the booked
+        // time of a position by its planned duration (6600 s of 43200 s, 7200 s of 14400 s).
+        var oOrders = PlanningTable.goGetPlanningTableObject(oClientInfo, "PPSOrders");
+        Assert.True(oOrders.gbInit(oClientInfo, "PPSOrders", null));
+        Assert.Equal("26610001", oOrders.gsGetRowIDs(oClientInfo, "week", dtWeek, ""));
+        Assert.Equal("26610002", oOrders.gsGetRowIDs(oClientInfo, "week", dtWeek, "26610001"));
+        Assert.Equal("15", oOrders.gsGetBarParameter(oClientInfo, "week", dtWeek, "26610001", 1000).Split(';')[5]);
+        var oSubOrders = PlanningTable.goGetPlanningTableObject(oClientInfo, "PPSSubOrders");
+        Assert.True(oSubOrders.gbInit(oClientInfo, "PPSSubOrders", null));
+        Assert.Equal("26610002", oSubOrders.gsGetRowIDs(oClientInfo, "week", dtWeek, "26610001"));
+        string[] asSub = oSubOrders.gsGetBarParameter(oClientInfo, "week", dtWeek, "26610002", 1000).Split(';');
+        Assert.Equal("PA-26g2", asSub[1]);
+        Assert.Equal("50", asSub[5]);
+        // The positions of PA-26g1 in their order, a work plan position's bar booked against its duration.
+        var oPositions = PlanningTable.goGetPlanningTableObject(oClientInfo, "PPSOrderPositions");
+        mInit(oClientInfo, oPositions, "PPSOrderPositions", "<txtPPSOrderID>26610001</txtPPSOrderID>");
+        Assert.Equal("26610003;26610002;26610001", oPositions.gsGetRowIDs(oClientInfo, "week", dtWeek, ""));
+        Assert.Equal("PP26610003", oPositions.gsGetBarIDs(oClientInfo, "week", dtWeek, "26610003"));
+        string[] asPos = oPositions.gsGetBarParameter(oClientInfo, "week", dtWeek, "PP26610003", 1000).Split(';');
+        Assert.Equal("Bohren", asPos[1]);
+        Assert.Equal("21", asPos[5]); // 3000 s of 14400 s
 
         var oOverview = PlanningTable.goGetPlanningTableObject(oClientInfo, "PPSPlanningOverviewDetails");
         Assert.True(oOverview.gbInit(oClientInfo, "PPSPlanningOverviewDetails", null));
