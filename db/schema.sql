@@ -3093,8 +3093,19 @@ INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) 
   (26610012, 'DataField', 'FooterText'), (26610022, 'DataField', 'Leadnummer')) v(a, b, c)
   WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportFieldProperties WHERE FieldID IN (26610011, 26610012, 26610022));
 INSERT INTO tdSmartReportDocuments (SmartReportID, LanguageID, DivisionNr, AddFooterTextPre, AddFooterText)
-  SELECT * FROM (VALUES (26610001, 'D', 0, 'Vorab 26g', 'Zahlbar sofort 26g'), (26610001, 'E', 0, 'Advance 26g', 'Payable 26g')) v(a, b, c, d, e)
+  SELECT * FROM (VALUES (26610001, 'D', 0, 'Vorab 26g', 'Zahlbar sofort 26g'), (26610001, 'E', 0, 'Advance 26g', 'Payable 26g'),
+    (26610003, 'D', 0, 'Frei Haus 26g', 'Ohne Abzug 26g'), (26610003, 'D', 1, NULL, 'Auftragsnummer angeben 26g')) v(a, b, c, d, e)
   WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportDocuments WHERE SmartReportID = 26610001);
+-- Report 26610003 prints purchase order B-26g1 (division 1, below): its division's text, else division 0's.
+INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, ReportName) VALUES (26610003, 'Bestellung 26g', 210, 297, 'Purchase26g')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportSections (SectionID, ReportID, SectionDesc, SectionHeight, PosIndex, SectionType, ParentSectionID, DataSource, IsMainDataSource, GUID) VALUES
+  (26610031, 26610003, 'Bestellung', 0, 1, 5, 0, '4;PurchaseOrder', -1, 'sr-26610031'), (26610032, 26610003, 'Kopf', 12, 1, 7, 26610031, NULL, 0, 'sr-26610032')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldLeft, FieldWidth, FieldHeight, FieldDesc) VALUES
+  (26610031, 26610032, 2, 0, 0, 40, 6, 'Bestellnummer'), (26610032, 26610032, 2, 6, 0, 150, 6, 'Fußtext') ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) SELECT * FROM (VALUES (26610031, 'DataField', 'OrderNumber'),
+  (26610032, 'DataField', 'FooterText')) v(a, b, c) WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportFieldProperties WHERE FieldID IN (26610031, 26610032));
 -- 070's data source dialog field prints the dialog of its position block's report data source:
 -- the template that tsReportingPageDialogs names for the report (under ie50/), with the values
 -- the block's data source got (report 26610002: the lead lists' state filter).
@@ -3181,7 +3192,8 @@ CREATE TABLE IF NOT EXISTS tdPurchaseOrders (OrderID integer PRIMARY KEY, OrderN
   OrderSum numeric(19,4) NOT NULL DEFAULT 0, TaxSum numeric(19,4) NOT NULL DEFAULT 0, OrderSumGross numeric(19,4) NOT NULL DEFAULT 0,
   OrderSumCashDiscountable numeric(19,4) NOT NULL DEFAULT 0,
   OrderCompleted smallint NOT NULL DEFAULT 0, MemoText text,
-  BookingPeriod integer, Completed smallint NOT NULL DEFAULT 0, OrderCompleted1 smallint NOT NULL DEFAULT 0, ManualOrderState integer NOT NULL DEFAULT 0, CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0, Country varchar(10), DeliveryDateConfirmation timestamp, MainReferenceNumber varchar(50), OrderTypeInitials varchar(10), PriceType integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0, SupplierGroup varchar(50), InvoiceJournal integer, TransferAccounting smallint NOT NULL DEFAULT 0, DeliveryCondition integer NOT NULL DEFAULT 0, PostalCode varchar(20), City varchar(100));
+  BookingPeriod integer, Completed smallint NOT NULL DEFAULT 0, OrderCompleted1 smallint NOT NULL DEFAULT 0, ManualOrderState integer NOT NULL DEFAULT 0, CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0, Country varchar(10), DeliveryDateConfirmation timestamp, MainReferenceNumber varchar(50), OrderTypeInitials varchar(10), PriceType integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0, SupplierGroup varchar(50), InvoiceJournal integer, TransferAccounting smallint NOT NULL DEFAULT 0, DeliveryCondition integer NOT NULL DEFAULT 0, PostalCode varchar(20), City varchar(100),
+  Language varchar(10), FooterText text);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPos (OrderPosID integer PRIMARY KEY, OrderID integer NOT NULL DEFAULT 0, PosIndex integer NOT NULL DEFAULT 0,
   PosNumber varchar(20), PosType integer NOT NULL DEFAULT 0, ProductID integer NOT NULL DEFAULT 0, ProductNumber varchar(100), Name1 varchar(255), Name2 varchar(255),
   PurchaseNumber varchar(100), PosText text, Quantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50),
@@ -5551,6 +5563,9 @@ INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldL
   (9205, 9101, 5, 0, 150, 40, 10, 'Logo') ON CONFLICT DO NOTHING;
 INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) SELECT 9205, 'DocumentID', '8001'
   WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportFieldProperties WHERE FieldID=9205);
+-- The purchase order that report 26610003 prints.
+INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, CurrUnit, DivisionNr, Language) VALUES
+  (26610001, 'B-26g1', 1, 9662, '70002', 'EUR', 1, 'D') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 084 jobs: the coupon field of the cart page 7 (element 73) and a rating form of the product

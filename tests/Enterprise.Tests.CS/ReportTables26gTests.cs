@@ -22,7 +22,7 @@ public class ReportTables26gTests
     }
 
     [Fact]
-    public void OrderReportAddsTheFooterTextsOfTheOrdersLanguageAndWantsAnOrderID()
+    public void OrderReportsAddTheFooterTextsOfTheOrdersLanguageAndDivisionAndWantAnOrderID()
     {
         var oClientInfo = goSession();
         try
@@ -33,6 +33,13 @@ public class ReportTables26gTests
             Assert.Matches("Vorab 26g(?:(?!Vorab).)*Zahlbar sofort 26g", sHtml.Replace("\n", " "));
             Assert.DoesNotContain("Payable 26g", sHtml);
 
+            // A purchase order takes its division's text where there is one, else division 0's.
+            ClientValues.gbSetClientValue(oClientInfo, "SmartReportDataParams_26610031", "<DlgParams><txtOrderID>26610001</txtOrderID></DlgParams>");
+            sHtml = msPrint(oClientInfo, 26610003).Replace("\n", " ");
+            Assert.Contains("B-26g1", sHtml);
+            Assert.Matches("Frei Haus 26g(?:(?!Frei Haus).)*Auftragsnummer angeben 26g", sHtml);
+            Assert.DoesNotContain("Ohne Abzug 26g", sHtml);
+
             oClientInfo.oErrors.bClear();
             ClientValues.gbSetClientValue(oClientInfo, "SmartReportDataParams_26610011", "<DlgParams></DlgParams>");
             Assert.DoesNotContain("AB-6601", msPrint(oClientInfo, 26610001));
@@ -41,6 +48,7 @@ public class ReportTables26gTests
         finally
         {
             ClientValues.gbSetClientValue(oClientInfo, "SmartReportDataParams_26610011", "");
+            ClientValues.gbSetClientValue(oClientInfo, "SmartReportDataParams_26610031", "");
             oClientInfo.oErrors.bClear();
         }
     }
