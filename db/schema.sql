@@ -5099,6 +5099,27 @@ CREATE TABLE IF NOT EXISTS tdebayItems (ItemID varchar(50) NOT NULL, Transaction
 ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS ReferenceNumber varchar(50);
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('OpenItemAccounting', 'AddPaymentDebt', 2, 1, 4, 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.EventOpenItemAddPaymentDebt') ON CONFLICT DO NOTHING;
+-- The timer (TimerService/Timer, before) refreshes the site-wide data of the current site (general
+-- property ebaySiteId) at most once a day: a day row in tdebayTimerUpdate marks it done.
+CREATE TABLE IF NOT EXISTS tdebayTimerUpdate (UpdateDate timestamp NOT NULL, SiteID integer NOT NULL, PRIMARY KEY (UpdateDate, SiteID));
+CREATE TABLE IF NOT EXISTS tdebayCurrencies (SiteID integer NOT NULL, CurrencyID integer NOT NULL, CurrencyName varchar(10));
+CREATE TABLE IF NOT EXISTS tdebayPaymentOptions (SiteID integer NOT NULL, OptionID integer NOT NULL, OptionDesc varchar(50), PRIMARY KEY (SiteID, OptionID));
+CREATE TABLE IF NOT EXISTS tdebayShippingLocations (SiteID integer NOT NULL, LocationName varchar(50), LocationDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdebayShippingServices (SiteID integer NOT NULL, ServiceID integer, ServiceName varchar(100), ServiceDesc varchar(255),
+  Expedited smallint NOT NULL DEFAULT 0, International smallint NOT NULL DEFAULT 0, DeprecationDate timestamp, MappedToServiceID integer, InActive smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdebayUrls (SiteID integer NOT NULL, UrlType varchar(50), Url varchar(255));
+CREATE TABLE IF NOT EXISTS tdebayRefunds (SiteID integer NOT NULL, RefundOption varchar(50), Description varchar(255));
+CREATE TABLE IF NOT EXISTS tdebayReturnsAccepteds (SiteID integer NOT NULL, ReturnsAcceptedOption varchar(50), Description varchar(255));
+CREATE TABLE IF NOT EXISTS tdebayReturnsWithins (SiteID integer NOT NULL, ReturnsWithinOption varchar(50), Description varchar(255));
+CREATE TABLE IF NOT EXISTS tdebayShippingCostPaidBy (SiteID integer NOT NULL, ShippingCostPaidByOption varchar(50), Description varchar(255));
+CREATE TABLE IF NOT EXISTS tdebayCategories (SiteID integer NOT NULL, CategoryID varchar(20) NOT NULL, CategoryName varchar(100),
+  CategoryParentID varchar(20), LeafCategory smallint NOT NULL DEFAULT 0, ReservePriceAllowed smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdebayListingDurationTypes (SiteID integer NOT NULL, DurationType varchar(50), DurationSetID integer);
+CREATE TABLE IF NOT EXISTS tdebayListingDurationSets (SiteID integer NOT NULL, DurationSetID integer, Duration varchar(20));
+CREATE TABLE IF NOT EXISTS tdebayListingDurationCategories (SiteID integer NOT NULL, CategoryID varchar(20), DurationType varchar(50),
+  DurationSetID integer, VariationsEnabled smallint NOT NULL DEFAULT 0);
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('TimerService', 'Timer', 1, 143, 3, 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.TimerUpdate') ON CONFLICT DO NOTHING;
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('ebayResetProductAvailable', 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.ProcessResetProductAvailable', 50)
 ON CONFLICT DO NOTHING;

@@ -58,7 +58,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay.com.ebay.developer
     {
         public string CategoryID;
         public ConditionValuesDefinitionType ConditionValues;
-        public ListingDurationReferenceType[] ListingDuration;
+        [XmlElement] public ListingDurationReferenceType[] ListingDuration;
         public bool VariationsEnabled;
         public bool VariationsEnabledSpecified;
     }
@@ -66,7 +66,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay.com.ebay.developer
     {
         public string CategoryID;
         public string CategoryName;
-        public string[] CategoryParentID;
+        [XmlElement] public string[] CategoryParentID;
         public string[] CategoryParentName;
         public bool Expired;
         public bool ExpiredSpecified;
@@ -234,13 +234,13 @@ namespace dorrador.BusinessTasks.Sales.Ebay.com.ebay.developer
     }
     public partial class ListingDurationDefinitionType
     {
-        public string[] Duration;
-        public int durationSetID;
+        [XmlElement] public string[] Duration;
+        [XmlAttribute] public int durationSetID;
     }
     public partial class ListingDurationReferenceType
     {
-        public int Value;
-        public ListingTypeCodeType type;
+        [XmlText] public int Value;
+        [XmlAttribute] public ListingTypeCodeType type;
     }
     public partial class MyMessagesAlertType
     {
@@ -567,7 +567,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay.com.ebay.developer
     public partial class GetCategoriesRequestType : AbstractRequestType { }
     public partial class GetCategoriesResponseType : AbstractResponseType
     {
-        public CategoryType[] CategoryArray;
+        [XmlArrayItem("Category", IsNullable = false)] public CategoryType[] CategoryArray;
         public int CategoryCount;
         public bool CategoryCountSpecified;
         public string CategoryVersion;
@@ -584,7 +584,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay.com.ebay.developer
     }
     public partial class GetCategoryFeaturesResponseType : AbstractResponseType
     {
-        public CategoryFeatureType[] Category;
+        [XmlElement] public CategoryFeatureType[] Category;
         public FeatureDefinitionsType FeatureDefinitions;
         public SiteDefaultsType SiteDefaults;
     }
@@ -648,11 +648,11 @@ namespace dorrador.BusinessTasks.Sales.Ebay.com.ebay.developer
     }
     public partial class GeteBayDetailsResponseType : AbstractResponseType
     {
-        public CurrencyDetailsType[] CurrencyDetails;
+        [XmlElement] public CurrencyDetailsType[] CurrencyDetails;
         public ReturnPolicyDetailsType ReturnPolicyDetails;
-        public ShippingLocationDetailsType[] ShippingLocationDetails;
-        public ShippingServiceDetailsType[] ShippingServiceDetails;
-        public URLDetailsType[] URLDetails;
+        [XmlElement] public ShippingLocationDetailsType[] ShippingLocationDetails;
+        [XmlElement] public ShippingServiceDetailsType[] ShippingServiceDetails;
+        [XmlElement] public URLDetailsType[] URLDetails;
     }
     public partial class RespondToFeedbackRequestType : AbstractRequestType
     {
@@ -901,7 +901,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay.com.ebay.developer
     }
     public partial class ListingDurationDefinitionsType
     {
-        public ListingDurationDefinitionType[] ListingDuration;
+        [XmlElement] public ListingDurationDefinitionType[] ListingDuration;
     }
     public enum MyMessagesAlertResolutionStatusCode { Unresolved, ResolvedByAutoResolution, ResolvedByUser, CustomCode }
     public partial class MyMessagesFolderType
@@ -921,15 +921,15 @@ namespace dorrador.BusinessTasks.Sales.Ebay.com.ebay.developer
     }
     public partial class ReturnPolicyDetailsType
     {
-        public RefundDetailsType[] Refund;
-        public ReturnsAcceptedDetailsType[] ReturnsAccepted;
-        public ReturnsWithinDetailsType[] ReturnsWithin;
-        public ShippingCostPaidByDetailsType[] ShippingCostPaidBy;
+        [XmlElement] public RefundDetailsType[] Refund;
+        [XmlElement] public ReturnsAcceptedDetailsType[] ReturnsAccepted;
+        [XmlElement] public ReturnsWithinDetailsType[] ReturnsWithin;
+        [XmlElement] public ShippingCostPaidByDetailsType[] ShippingCostPaidBy;
     }
     public partial class SiteDefaultsType
     {
-        public ListingDurationReferenceType[] ListingDuration;
-        public BuyerPaymentMethodCodeType[] PaymentMethod;
+        [XmlElement] public ListingDurationReferenceType[] ListingDuration;
+        [XmlElement] public BuyerPaymentMethodCodeType[] PaymentMethod;
     }
     public partial class StoreType
     {
