@@ -4539,6 +4539,14 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
 ALTER TABLE tdAttributeTargets ADD COLUMN IF NOT EXISTS EntitySubType integer NOT NULL DEFAULT 0;
 ALTER TABLE tdAttributes ADD COLUMN IF NOT EXISTS FieldLength integer NOT NULL DEFAULT 0;
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS NewsletterRegistrationState integer NOT NULL DEFAULT 0;
+-- The price-list run's log (a header a run, a position a changed price) and the prospect groups
+-- whose tree the prospects' selection takes in with its subgroups.
+CREATE TABLE IF NOT EXISTS tdPriceListFastChangeLog (LogID integer PRIMARY KEY, UserName varchar(50), ChangeDate timestamp,
+  LogDesc varchar(255), PriceListID integer);
+CREATE TABLE IF NOT EXISTS tdPriceListFastChangeLogPos (LogPosID integer PRIMARY KEY, LogID integer, ProductID integer,
+  VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, OldPrice numeric(19,4), NewPrice numeric(19,4));
+CREATE TABLE IF NOT EXISTS tdProspectGroups (ProspectGroupName varchar(50) PRIMARY KEY, ProspectGroupDesc varchar(255),
+  ProspectGroupTree varchar(255), TemplateCustomer integer NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- left-out files back in the build: the reports InputTimes (126) and SalesWeekReportRep (125) by
