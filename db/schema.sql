@@ -3254,6 +3254,14 @@ CREATE TABLE IF NOT EXISTS tdBaseImportBaseDataCreated (ImportDataID integer PRI
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS FromImport integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS FromImportUpdated integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
   ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+-- The product revenue and expense codes (a short key made from the file's text) and the Intrastat
+-- commodity numbers and regions of origin that an import column names.
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ExpenseCode varchar(10), ADD COLUMN IF NOT EXISTS IntraCommodityID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS IntraRegion_OriginID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdRevenueCodesProd (RevenueCode varchar(10) PRIMARY KEY, RevenueCodeDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdExpenseCodesProd (ExpenseCode varchar(10) PRIMARY KEY, ExpenseCodeDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdIntraCommodity (id integer PRIMARY KEY, number varchar(20), name varchar(255));
+CREATE TABLE IF NOT EXISTS tdIntraDeliveryTerms (id integer PRIMARY KEY, number varchar(20), name varchar(255));
 -- ---------------------------------------------------------------------------------------------
 -- 142 Sales.Contracts: contracts with their cancellation rules (NextCancelDates)
 -- ---------------------------------------------------------------------------------------------
@@ -3359,7 +3367,7 @@ ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ConsumptionUnit varchar(50), ADD
   ADD COLUMN IF NOT EXISTS NotCashDiscountable smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PriceBaseUnit varchar(50),
   ADD COLUMN IF NOT EXISTS PriceBaseUnitConversion numeric(19,6) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PriceUnit numeric(19,4) NOT NULL DEFAULT 1,
   ADD COLUMN IF NOT EXISTS ProductNetWeight numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductWeight numeric(19,4) NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS QuantityFormula varchar(255), ADD COLUMN IF NOT EXISTS RevenueCode integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS QuantityFormula varchar(255), ADD COLUMN IF NOT EXISTS RevenueCode varchar(10),
   ADD COLUMN IF NOT EXISTS SalesAccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SalesBundleQuantity numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS SalesMinQuantity numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS UseForTimeInput smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS WeightUnit varchar(50);
