@@ -2019,6 +2019,42 @@ ALTER TABLE tsDatabases ADD COLUMN IF NOT EXISTS apiDatabaseKey varchar(50);
 INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('APIConnections', 'API-Verbindungen', 'APIConnections', -1);
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('APIConnections', 0, 1, 'dorrador.BusinessTasks.Base.RestApi', 'dorrador.BusinessTasks.Base.RestApi.APIUpdate');
+-- The look-up tables that the entity sets join: account budgets, contact groups, delivery conditions,
+-- device states, time-entry add-ons and activities, production order states and priorities,
+-- planning types, project budgets and their usage, resource groups and catalogs, sales opportunity
+-- states, support case actions and the support cases' departments, sources, states and signs.
+CREATE TABLE IF NOT EXISTS tdAccountBudgetPos (BudgetPosID integer PRIMARY KEY, BudgetID integer NOT NULL DEFAULT 0, AccountType integer NOT NULL DEFAULT 0, AccountID integer,
+  BookingPeriod integer, DivisionNr integer NOT NULL DEFAULT 0, BudgetValueDebit numeric(19,4) NOT NULL DEFAULT 0,
+  BudgetValueCredit numeric(19,4) NOT NULL DEFAULT 0, BudgetValueCarry numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdContactGroups (ContactGroupName varchar(50) PRIMARY KEY, ContactGroupDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdDeliveryConditions (DeliveryCondName varchar(50) PRIMARY KEY, DeliveryCondDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdDeviceStates (StateID integer PRIMARY KEY, StateDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdHiringAddOns (AddOnID integer PRIMARY KEY, AddOnDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdHiringTimeAddOns (EntryID integer PRIMARY KEY, HiringTimeEntryID integer, AddOnID integer,
+  Amount numeric(19,4) NOT NULL DEFAULT 0, EntryDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdHiringTimeTypeActivities (TimeTypeID integer, ActivityID integer, Calculation integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (TimeTypeID, ActivityID));
+CREATE TABLE IF NOT EXISTS tdPPSJournalOrderStates (JournalID integer PRIMARY KEY, PPSOrderID integer, OrderState integer, ChangeDate timestamp);
+CREATE TABLE IF NOT EXISTS tdProductionPriorities (PriorityID integer PRIMARY KEY, PriorityDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdProductPlanningTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdProjectBudgetGroups (BudgetGroupID integer PRIMARY KEY, BudgetGroupNumber varchar(50), BudgetGroupDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdProjectBudgets (BudgetID integer PRIMARY KEY, BudgetNumber varchar(50), BudgetGroupID integer,
+  BudgetManager varchar(50));
+CREATE TABLE IF NOT EXISTS tdProjectBudgetsUsage (ProjectBudgetsUsageID integer PRIMARY KEY, BudgetID integer, ProjectID integer, ProductID integer,
+  BudgetUsageDesc varchar(255), BudgetUsageAmount numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdResourceGroups (ResourceGroupID integer PRIMARY KEY, ResourceGroupDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdResourceCatalogs (ResourceCatalogID integer PRIMARY KEY, ResourceCatalogName varchar(255));
+CREATE TABLE IF NOT EXISTS tdSalesOpportunityStates (StateID integer PRIMARY KEY, StateDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportCasePos (PosID integer PRIMARY KEY, CaseID integer, PosDate timestamp, PosType integer, PosDesc varchar(255),
+  PosComment text, UserName varchar(50), PosDueDate timestamp, PosState integer NOT NULL DEFAULT 0, SalesContactType integer,
+  PosGroup varchar(50), MailID integer NOT NULL DEFAULT 0, SendMailID integer NOT NULL DEFAULT 0, CreationUser varchar(50), CreationDate timestamp);
+CREATE TABLE IF NOT EXISTS tdSupportCasePosTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportCasePosGroups (PosGroupName varchar(50) PRIMARY KEY, PosGroupDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportDepartments (DepartmentID integer PRIMARY KEY, DepartmentDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportSources (SourceID integer PRIMARY KEY, SourceDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportCaseCompletedSigns (SignID integer PRIMARY KEY, SignDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportCaseCompletedTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportCustomerStates (StateID integer PRIMARY KEY, StateDesc varchar(255));
 -- 091: keyword reports imported from mails by the rule action ImportAttachment (GoogleKeywordReport).
 CREATE TABLE IF NOT EXISTS tdGoogleImportKeywordReport (ImportID integer PRIMARY KEY, BatchID integer, AdwordDate timestamp, Campain varchar(50),
   AdGroup varchar(50), Keyword varchar(50), Clicks numeric(19,4), Utm_Source varchar(255), Utm_Medium varchar(255), Utm_Term varchar(255),
@@ -6045,3 +6081,38 @@ INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, Busine
   (2604, 'DataSourceDialog', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.DataSourceDialog'),
   (2605, 'DataSourceParam', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.DataSourceParam')
   ON CONFLICT DO NOTHING;
+-- ---------------------------------------------------------------------------------------------
+-- 093 BusinessTasks.Base.RestApi (issue 30): the columns that the entity sets read of rows other
+-- parts make (support cases, devices, time entries, contacts, production orders, sales order
+-- positions, resources).
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdSupportCases ADD COLUMN IF NOT EXISTS SupportDepartment integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SupportSource integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CustomerState integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsActive smallint NOT NULL DEFAULT -1,
+  ADD COLUMN IF NOT EXISTS ProjectID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferenceAddressID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TakingUser varchar(50);
+ALTER TABLE tdDevices ADD COLUMN IF NOT EXISTS DeviceStateID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
+  ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS LocationAddressID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProjectID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CustomerProductNumber varchar(100), ADD COLUMN IF NOT EXISTS CustomerProductName1 varchar(255),
+  ADD COLUMN IF NOT EXISTS CustomerProductName2 varchar(255), ADD COLUMN IF NOT EXISTS CustomerProductSerialNumber varchar(100),
+  ADD COLUMN IF NOT EXISTS MemoText text, ADD COLUMN IF NOT EXISTS MaintenanceAgreement smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesOrderContractID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PurchaseDate timestamp,
+  ADD COLUMN IF NOT EXISTS Guarantee smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS GuaranteeTimeMonth integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ServiceIntervalDays integer NOT NULL DEFAULT 0;
+ALTER TABLE tdHiringTimes ADD COLUMN IF NOT EXISTS Price numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdHiringTimeTypes ADD COLUMN IF NOT EXISTS ProductID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS ContactGroup varchar(50), ADD COLUMN IF NOT EXISTS ContactTitle varchar(50),
+  ADD COLUMN IF NOT EXISTS NewsletterReferenceID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS NewsletterReferenceType integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS NewsletterRegistrationComment varchar(255), ADD COLUMN IF NOT EXISTS NewsletterRegistrationDate timestamp,
+  ADD COLUMN IF NOT EXISTS Anniversary timestamp, ADD COLUMN IF NOT EXISTS CarPhone varchar(50), ADD COLUMN IF NOT EXISTS PhoneNr2 varchar(50),
+  ADD COLUMN IF NOT EXISTS Communication1 varchar(255), ADD COLUMN IF NOT EXISTS Communication2 varchar(255), ADD COLUMN IF NOT EXISTS Communication3 varchar(255),
+  ADD COLUMN IF NOT EXISTS Communication4 varchar(255), ADD COLUMN IF NOT EXISTS PositionText varchar(100);
+ALTER TABLE tdPPSOrders ADD COLUMN IF NOT EXISTS PriorityID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS VersionID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
+ALTER TABLE tdPPSOrderConfigTemplates ADD COLUMN IF NOT EXISTS ConfigShortDesc varchar(100);
+ALTER TABLE tdPPSOrderWorkplanPositions ADD COLUMN IF NOT EXISTS WorkProcessID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PPSOrderPosTimeID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PosCompleted smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PosCompleted1 smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductType integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50), ADD COLUMN IF NOT EXISTS RevenueCode varchar(10), ADD COLUMN IF NOT EXISTS SalesAccountID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Weight numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50);
+ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ResourceGroupID integer NOT NULL DEFAULT 0;
