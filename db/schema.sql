@@ -6086,33 +6086,50 @@ INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, Busine
 -- parts make (support cases, devices, time entries, contacts, production orders, sales order
 -- positions, resources).
 -- ---------------------------------------------------------------------------------------------
-ALTER TABLE tdSupportCases ADD COLUMN IF NOT EXISTS SupportDepartment integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SupportSource integer NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS CustomerState integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsActive smallint NOT NULL DEFAULT -1,
-  ADD COLUMN IF NOT EXISTS ProjectID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferenceAddressID integer NOT NULL DEFAULT 0,
+ALTER TABLE tdSupportCases ADD COLUMN IF NOT EXISTS SupportDepartment integer DEFAULT 0, ADD COLUMN IF NOT EXISTS SupportSource integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CustomerState integer DEFAULT 0, ADD COLUMN IF NOT EXISTS IsActive smallint DEFAULT -1,
+  ADD COLUMN IF NOT EXISTS ProjectID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferenceAddressID integer DEFAULT 0,
   ADD COLUMN IF NOT EXISTS TakingUser varchar(50);
-ALTER TABLE tdDevices ADD COLUMN IF NOT EXISTS DeviceStateID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
-  ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS CustomerID integer NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS LocationAddressID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProjectID integer NOT NULL DEFAULT 0,
+ALTER TABLE tdDevices ADD COLUMN IF NOT EXISTS DeviceStateID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
+  ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS CustomerID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS LocationAddressID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ProjectID integer DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CustomerProductNumber varchar(100), ADD COLUMN IF NOT EXISTS CustomerProductName1 varchar(255),
   ADD COLUMN IF NOT EXISTS CustomerProductName2 varchar(255), ADD COLUMN IF NOT EXISTS CustomerProductSerialNumber varchar(100),
-  ADD COLUMN IF NOT EXISTS MemoText text, ADD COLUMN IF NOT EXISTS MaintenanceAgreement smallint NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS SalesOrderContractID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PurchaseDate timestamp,
-  ADD COLUMN IF NOT EXISTS Guarantee smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS GuaranteeTimeMonth integer NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS ServiceIntervalDays integer NOT NULL DEFAULT 0;
-ALTER TABLE tdHiringTimes ADD COLUMN IF NOT EXISTS Price numeric(19,4) NOT NULL DEFAULT 0;
-ALTER TABLE tdHiringTimeTypes ADD COLUMN IF NOT EXISTS ProductID integer NOT NULL DEFAULT 0;
+  ADD COLUMN IF NOT EXISTS MemoText text, ADD COLUMN IF NOT EXISTS MaintenanceAgreement smallint DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesOrderContractID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS PurchaseDate timestamp,
+  ADD COLUMN IF NOT EXISTS Guarantee smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS GuaranteeTimeMonth integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ServiceIntervalDays integer DEFAULT 0;
+ALTER TABLE tdHiringTimes ADD COLUMN IF NOT EXISTS Price numeric(19,4) DEFAULT 0;
+ALTER TABLE tdHiringTimeTypes ADD COLUMN IF NOT EXISTS ProductID integer DEFAULT 0;
 ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS ContactGroup varchar(50), ADD COLUMN IF NOT EXISTS ContactTitle varchar(50),
-  ADD COLUMN IF NOT EXISTS NewsletterReferenceID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS NewsletterReferenceType integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS NewsletterReferenceID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS NewsletterReferenceType integer DEFAULT 0,
   ADD COLUMN IF NOT EXISTS NewsletterRegistrationComment varchar(255), ADD COLUMN IF NOT EXISTS NewsletterRegistrationDate timestamp,
   ADD COLUMN IF NOT EXISTS Anniversary timestamp, ADD COLUMN IF NOT EXISTS CarPhone varchar(50), ADD COLUMN IF NOT EXISTS PhoneNr2 varchar(50),
   ADD COLUMN IF NOT EXISTS Communication1 varchar(255), ADD COLUMN IF NOT EXISTS Communication2 varchar(255), ADD COLUMN IF NOT EXISTS Communication3 varchar(255),
   ADD COLUMN IF NOT EXISTS Communication4 varchar(255), ADD COLUMN IF NOT EXISTS PositionText varchar(100);
-ALTER TABLE tdPPSOrders ADD COLUMN IF NOT EXISTS PriorityID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS VersionID integer NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
+ALTER TABLE tdPPSOrders ADD COLUMN IF NOT EXISTS PriorityID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS VersionID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ComponentID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS VariantID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BaseDecimals integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ParentPPSOrderID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS StockSessionID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehouseIn integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesOrderPosID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ReservationID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PlanningType integer DEFAULT 0, ADD COLUMN IF NOT EXISTS MainPPSOrderID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderSubLevel integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ProjectID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ScrapProductID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ScrapVariantID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ScrapWarehouseID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferenceSalesOrderID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesOrderPosCombID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS MainSalesOrderPosID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CommissionWarehouseID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS IsChangedSubOrder smallint DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS IsManualRemoving smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS IsTemporary smallint DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PPSVariantMatching smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,6) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS UnitConversion numeric(19,6) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ScrapPercentage numeric(19,6) DEFAULT 0, ADD COLUMN IF NOT EXISTS ScrapQuantity numeric(19,6) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderUnit varchar(50), ADD COLUMN IF NOT EXISTS BaseUnit varchar(50),
+  ADD COLUMN IF NOT EXISTS ComponentNumber varchar(50), ADD COLUMN IF NOT EXISTS OrderPosPrefix varchar(50),
+  ADD COLUMN IF NOT EXISTS ScrapUnit varchar(50), ADD COLUMN IF NOT EXISTS NextStartdate timestamp, ADD COLUMN IF NOT EXISTS NextEnddate timestamp;
 ALTER TABLE tdPPSOrderConfigTemplates ADD COLUMN IF NOT EXISTS ConfigShortDesc varchar(100);
-ALTER TABLE tdPPSOrderWorkplanPositions ADD COLUMN IF NOT EXISTS WorkProcessID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PPSOrderPosTimeID integer NOT NULL DEFAULT 0;
-ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PosCompleted smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PosCompleted1 smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductType integer NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50), ADD COLUMN IF NOT EXISTS RevenueCode varchar(10), ADD COLUMN IF NOT EXISTS SalesAccountID integer NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS Weight numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdPPSOrderWorkplanPositions ADD COLUMN IF NOT EXISTS WorkProcessID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS PPSOrderPosTimeID integer DEFAULT 0;
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PosCompleted smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS PosCompleted1 smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductType integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50), ADD COLUMN IF NOT EXISTS RevenueCode varchar(10), ADD COLUMN IF NOT EXISTS SalesAccountID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Weight numeric(19,4) DEFAULT 0;
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50);
-ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ResourceGroupID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS InActive smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS ResourceGroupID integer DEFAULT 0;
