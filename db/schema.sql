@@ -6133,3 +6133,72 @@ ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PosCompleted smallint DEFAU
   ADD COLUMN IF NOT EXISTS Weight numeric(19,4) DEFAULT 0;
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50);
 ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS InActive smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS ResourceGroupID integer DEFAULT 0;
+ALTER TABLE tdProjects ADD COLUMN IF NOT EXISTS BudgetHours numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS CreationDate timestamp,
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ProposalQuantity numeric(19,4) DEFAULT 0;
+ALTER TABLE tdProductStates ADD COLUMN IF NOT EXISTS StateDesc varchar(255);
+ALTER TABLE tdProductSuppliers ADD COLUMN IF NOT EXISTS PriceGroup varchar(50), ADD COLUMN IF NOT EXISTS BundleQuantity numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Comment varchar(255), ADD COLUMN IF NOT EXISTS DescriptionText text,
+  ADD COLUMN IF NOT EXISTS ExternalProduction integer DEFAULT 0, ADD COLUMN IF NOT EXISTS MinQuantity numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderUnit varchar(50), ADD COLUMN IF NOT EXISTS PriceDecimals integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PriceUnit numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS ProcurementTime integer DEFAULT 0;
+ALTER TABLE tdCharges ADD COLUMN IF NOT EXISTS ChargeName varchar(100), ADD COLUMN IF NOT EXISTS ChargeDescription varchar(255);
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS AccessFlag integer DEFAULT 0, ADD COLUMN IF NOT EXISTS AdressSource varchar(100),
+  ADD COLUMN IF NOT EXISTS CarPhone varchar(50), ADD COLUMN IF NOT EXISTS DivisionNr integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PhoneNrPrivate varchar(50);
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS CostCenter integer DEFAULT 0, ADD COLUMN IF NOT EXISTS CostObjective integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Representative integer DEFAULT 0, ADD COLUMN IF NOT EXISTS DefaultDiscount numeric(19,4) DEFAULT 0;
+ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS CostCenter integer DEFAULT 0, ADD COLUMN IF NOT EXISTS CostObjective integer DEFAULT 0;
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS TaxNumber varchar(50);
+ALTER TABLE tdPurchaseOrders ADD COLUMN IF NOT EXISTS AdressTitle varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
+  ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS ContactID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ContactName varchar(100), ADD COLUMN IF NOT EXISTS CreationDate timestamp,
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS Language varchar(10), ADD COLUMN IF NOT EXISTS Name1 varchar(100),
+  ADD COLUMN IF NOT EXISTS Name2 varchar(100), ADD COLUMN IF NOT EXISTS ReferenceSign varchar(100),
+  ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50), ADD COLUMN IF NOT EXISTS ShipmentCondition varchar(50),
+  ADD COLUMN IF NOT EXISTS StockSessionID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS Street varchar(100),
+  ADD COLUMN IF NOT EXISTS Street2 varchar(100), ADD COLUMN IF NOT EXISTS TourID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ValidTo timestamp,
+  ADD COLUMN IF NOT EXISTS VATNumber varchar(50), ADD COLUMN IF NOT EXISTS WeightSum numeric(19,4) DEFAULT 0;
+ALTER TABLE tdPurchaseOrderPos ADD COLUMN IF NOT EXISTS PosCompleted integer DEFAULT 0, ADD COLUMN IF NOT EXISTS PosCompleted1 integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ProductType integer DEFAULT 0, ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50),
+  ADD COLUMN IF NOT EXISTS RepresentativeID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS Weight numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Weights numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS WeightUnit varchar(50);
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS AdressTitle varchar(50), ADD COLUMN IF NOT EXISTS ContactName varchar(100),
+  ADD COLUMN IF NOT EXISTS DeliveryCondition varchar(50), ADD COLUMN IF NOT EXISTS Name2 varchar(100),
+  ADD COLUMN IF NOT EXISTS OrderSumCashDiscountable numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferencePurchaseOrderID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ShipmentCondition varchar(50), ADD COLUMN IF NOT EXISTS Street2 varchar(100),
+  ADD COLUMN IF NOT EXISTS ValutaDate timestamp, ADD COLUMN IF NOT EXISTS VATNumber varchar(50);
+ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS BalanceCarry numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CreditAmount numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS DebitAmount numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CurrUnit varchar(10);
+ALTER TABLE tdBookingSessionPos ADD COLUMN IF NOT EXISTS TaxAmount numeric(19,4) DEFAULT 0;
+ALTER TABLE tdBookingSessionPosSplit ADD COLUMN IF NOT EXISTS TaxAmount numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS TaxKey integer DEFAULT 0;
+ALTER TABLE tdOpenItemsDebtMain ADD COLUMN IF NOT EXISTS MemoText text;
+ALTER TABLE tdOpenItemsCredMain ADD COLUMN IF NOT EXISTS MemoText text;
+ALTER TABLE tdBookingJournalCostAcc ADD COLUMN IF NOT EXISTS PosID integer, ADD COLUMN IF NOT EXISTS BookingPeriod integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BalanceCarry numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS BalanceCarryInternal numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CreditAmount numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS DebitAmount numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CurrUnit varchar(10);
+ALTER TABLE tdCostCenter ADD COLUMN IF NOT EXISTS CostCenterDesc varchar(255), ADD COLUMN IF NOT EXISTS CostManager varchar(50);
+ALTER TABLE tdCostObjectives ADD COLUMN IF NOT EXISTS CostObjectiveDesc varchar(255), ADD COLUMN IF NOT EXISTS CostManager varchar(50);
+ALTER TABLE tdProductionOrders ADD COLUMN IF NOT EXISTS Description varchar(255);
+ALTER TABLE tdStockMovementTypes ADD COLUMN IF NOT EXISTS MovementName varchar(100);
+ALTER TABLE tdVisits ADD COLUMN IF NOT EXISTS VisitDuration numeric(19,4) DEFAULT 0;
+ALTER TABLE tdSalesContacts ADD COLUMN IF NOT EXISTS AccessFlag integer DEFAULT 0;
+ALTER TABLE tdWarehouses ADD COLUMN IF NOT EXISTS AddressID integer DEFAULT 0;
+ALTER TABLE tdCentralTransactors ADD COLUMN IF NOT EXISTS TransactorName varchar(100), ADD COLUMN IF NOT EXISTS TransactorDesc varchar(255);
+ALTER TABLE tdPPSOrderPositions ADD COLUMN IF NOT EXISTS BaseDecimals integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS BaseUnit varchar(50),
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ExternalProduction integer DEFAULT 0, ADD COLUMN IF NOT EXISTS IsPrintable integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OverlapQuantity numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS ReduceQuantityType integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ReferenceKeyVersionID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS WorkcenterID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BaseComponentQuantity numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS ExternalProductID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ExternalSupplierID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ExternalUnitConverionFormula varchar(255),
+  ADD COLUMN IF NOT EXISTS ExternalVariantID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS KeepTogether integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS KeepTogetherState2 integer DEFAULT 0, ADD COLUMN IF NOT EXISTS KeepTogetherState3 integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS KeepTogetherState4 integer DEFAULT 0, ADD COLUMN IF NOT EXISTS KeepTogetherState5 integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderPosIndex integer DEFAULT 0, ADD COLUMN IF NOT EXISTS PosDecimals integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PosNumber varchar(50), ADD COLUMN IF NOT EXISTS PosQuantity numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS UnitConversion numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehouseOut integer DEFAULT 0;
+ALTER TABLE tdComponentPosExternalProductionTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(255);

@@ -298,6 +298,8 @@ namespace SqlServer
                 {
                     case 'q': Add(sb, "\"" + n.S.ToLowerInvariant() + "\""); break;
                     case 'g': Add(sb, "(" + R(n.Kids) + ")"); break;
+                    case 's' when i > 0 && Is(L[i - 1], "AS") && n.S[0] == '\'':            // a column alias in quotes: AS 'a b' -> AS "a b"
+                        Add(sb, "\"" + n.S.Substring(1, n.S.Length - 2).Replace("''", "'") + "\""); break;
                     case 's' when i > 0 && Is(L[i - 1], "LIKE"):                             // LIKE 'a[_]b': T-SQL's escaped _ and % -> \_ and \%
                         Add(sb, n.S.Replace("[_]", "\\_").Replace("[%]", "\\%")); break;
                     case 'o': Add(sb, n.S == "+" && (L[Math.Max(i - 1, 0)].K == 's' || nx?.K == 's') ? "||" : n.S); break;
