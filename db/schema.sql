@@ -3673,7 +3673,7 @@ CREATE TABLE IF NOT EXISTS tdStockReservations (ReservationID integer PRIMARY KE
   ShowReferenceEntityID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStockReservationPositions (ReservationPosID integer PRIMARY KEY, ReservationID integer, ReservationPosIndex integer NOT NULL DEFAULT 0,
   ReservationPosNumber varchar(60), ProductID integer, VariantInfo text, ReservationUntil timestamp, DeliveryDate timestamp, Unit varchar(50),
-  Quantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, AssignedQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0,
   RelReferenceID integer NOT NULL DEFAULT 0, RelReferenceEntityID integer NOT NULL DEFAULT 0, Completed smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStockReservationPositionVariants (ReservationPosID integer, MainVariantID integer NOT NULL DEFAULT 0,
   Quantity numeric(19,4) NOT NULL DEFAULT 0, AssignedQuantity numeric(19,4) NOT NULL DEFAULT 0);
