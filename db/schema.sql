@@ -2022,6 +2022,44 @@ ALTER TABLE tsDatabases ADD COLUMN IF NOT EXISTS apiDatabaseKey varchar(50);
 INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('APIConnections', 'API-Verbindungen', 'APIConnections', -1);
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('APIConnections', 0, 1, 'dorrador.BusinessTasks.Base.RestApi', 'dorrador.BusinessTasks.Base.RestApi.APIUpdate');
+-- The look-up tables that the entity sets join: account budgets, contact groups, delivery conditions,
+-- device states, time-entry add-ons and activities, production order states and priorities,
+-- planning types, project budgets and their usage, resource groups and catalogs, sales opportunity
+-- states, support case actions and the support cases' departments, sources, states and signs.
+CREATE TABLE IF NOT EXISTS tdAccountBudgetPos (BudgetPosID integer PRIMARY KEY, BudgetID integer NOT NULL DEFAULT 0, AccountType integer NOT NULL DEFAULT 0, AccountID integer,
+  BookingPeriod integer, DivisionNr integer NOT NULL DEFAULT 0, BudgetValueDebit numeric(19,4) NOT NULL DEFAULT 0,
+  BudgetValueCredit numeric(19,4) NOT NULL DEFAULT 0, BudgetValueCarry numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdContactGroups (ContactGroupName varchar(50) PRIMARY KEY, ContactGroupDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdDeliveryConditions (DeliveryCondName varchar(50) PRIMARY KEY, DeliveryCondDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdDeviceStates (StateID integer PRIMARY KEY, StateDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdHiringAddOns (AddOnID integer PRIMARY KEY, AddOnDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdHiringTimeAddOns (EntryID integer PRIMARY KEY, HiringTimeEntryID integer, AddOnID integer,
+  Amount numeric(19,4) NOT NULL DEFAULT 0, EntryDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdHiringTimeTypeActivities (TimeTypeID integer, ActivityID integer, Calculation integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (TimeTypeID, ActivityID));
+CREATE TABLE IF NOT EXISTS tdPPSJournalOrderStates (JournalID integer PRIMARY KEY, PPSOrderID integer, OrderState integer, ChangeDate timestamp);
+CREATE TABLE IF NOT EXISTS tdProductionPriorities (PriorityID integer PRIMARY KEY, PriorityDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdProductPlanningTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(255),
+  TypeName varchar(100));
+CREATE TABLE IF NOT EXISTS tdProjectBudgetGroups (BudgetGroupID integer PRIMARY KEY, BudgetGroupNumber varchar(50), BudgetGroupDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdProjectBudgets (BudgetID integer PRIMARY KEY, BudgetNumber varchar(50), BudgetGroupID integer,
+  BudgetManager varchar(50));
+CREATE TABLE IF NOT EXISTS tdProjectBudgetsUsage (ProjectBudgetsUsageID integer PRIMARY KEY, BudgetID integer, ProjectID integer, ProductID integer,
+  BudgetUsageDesc varchar(255), BudgetUsageAmount numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdResourceGroups (ResourceGroupID integer PRIMARY KEY, ResourceGroupDesc varchar(255),
+  IsComprehensiveSurvey smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdResourceCatalogs (ResourceCatalogID integer PRIMARY KEY, ResourceCatalogName varchar(255));
+CREATE TABLE IF NOT EXISTS tdSalesOpportunityStates (StateID integer PRIMARY KEY, StateDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportCasePos (PosID integer PRIMARY KEY, CaseID integer, PosDate timestamp, PosType integer, PosDesc varchar(255),
+  PosComment text, UserName varchar(50), PosDueDate timestamp, PosState integer NOT NULL DEFAULT 0, SalesContactType integer,
+  PosGroup varchar(50), MailID integer NOT NULL DEFAULT 0, SendMailID integer NOT NULL DEFAULT 0, CreationUser varchar(50), CreationDate timestamp);
+CREATE TABLE IF NOT EXISTS tdSupportCasePosTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportCasePosGroups (PosGroupName varchar(50) PRIMARY KEY, PosGroupDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportDepartments (DepartmentID integer PRIMARY KEY, DepartmentDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportSources (SourceID integer PRIMARY KEY, SourceDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportCaseCompletedSigns (SignID integer PRIMARY KEY, SignDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportCaseCompletedTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSupportCustomerStates (StateID integer PRIMARY KEY, StateDesc varchar(255));
 -- 091: keyword reports imported from mails by the rule action ImportAttachment (GoogleKeywordReport).
 CREATE TABLE IF NOT EXISTS tdGoogleImportKeywordReport (ImportID integer PRIMARY KEY, BatchID integer, AdwordDate timestamp, Campain varchar(50),
   AdGroup varchar(50), Keyword varchar(50), Clicks numeric(19,4), Utm_Source varchar(255), Utm_Medium varchar(255), Utm_Term varchar(255),
@@ -3297,6 +3335,14 @@ CREATE TABLE IF NOT EXISTS tdBaseImportBaseDataCreated (ImportDataID integer PRI
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS FromImport integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS FromImportUpdated integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
   ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+-- The product revenue and expense codes (a short key made from the file's text) and the Intrastat
+-- commodity numbers and regions of origin that an import column names.
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ExpenseCode varchar(10), ADD COLUMN IF NOT EXISTS IntraCommodityID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS IntraRegion_OriginID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdRevenueCodesProd (RevenueCode varchar(10) PRIMARY KEY, RevenueCodeDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdExpenseCodesProd (ExpenseCode varchar(10) PRIMARY KEY, ExpenseCodeDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdIntraCommodity (id integer PRIMARY KEY, number varchar(20), name varchar(255));
+CREATE TABLE IF NOT EXISTS tdIntraDeliveryTerms (id integer PRIMARY KEY, number varchar(20), name varchar(255));
 -- ---------------------------------------------------------------------------------------------
 -- 142 Sales.Contracts: contracts with their cancellation rules (NextCancelDates)
 -- ---------------------------------------------------------------------------------------------
@@ -3402,7 +3448,7 @@ ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ConsumptionUnit varchar(50), ADD
   ADD COLUMN IF NOT EXISTS NotCashDiscountable smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PriceBaseUnit varchar(50),
   ADD COLUMN IF NOT EXISTS PriceBaseUnitConversion numeric(19,6) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PriceUnit numeric(19,4) NOT NULL DEFAULT 1,
   ADD COLUMN IF NOT EXISTS ProductNetWeight numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductWeight numeric(19,4) NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS QuantityFormula varchar(255), ADD COLUMN IF NOT EXISTS RevenueCode integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS QuantityFormula varchar(255), ADD COLUMN IF NOT EXISTS RevenueCode varchar(10),
   ADD COLUMN IF NOT EXISTS SalesAccountID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SalesBundleQuantity numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS SalesMinQuantity numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS UseForTimeInput smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS WeightUnit varchar(50);
@@ -3672,7 +3718,7 @@ CREATE TABLE IF NOT EXISTS tdStockReservations (ReservationID integer PRIMARY KE
   ShowReferenceEntityID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStockReservationPositions (ReservationPosID integer PRIMARY KEY, ReservationID integer, ReservationPosIndex integer NOT NULL DEFAULT 0,
   ReservationPosNumber varchar(60), ProductID integer, VariantInfo text, ReservationUntil timestamp, DeliveryDate timestamp, Unit varchar(50),
-  Quantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, AssignedQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0,
   RelReferenceID integer NOT NULL DEFAULT 0, RelReferenceEntityID integer NOT NULL DEFAULT 0, Completed smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStockReservationPositionVariants (ReservationPosID integer, MainVariantID integer NOT NULL DEFAULT 0,
   Quantity numeric(19,4) NOT NULL DEFAULT 0, AssignedQuantity numeric(19,4) NOT NULL DEFAULT 0);
@@ -3725,8 +3771,7 @@ INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('InternalL
 CREATE OR REPLACE FUNCTION fnISOweek(dtDate timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS
   $$ SELECT (EXTRACT(ISOYEAR FROM dtDate) * 100 + EXTRACT(WEEK FROM dtDate))::integer $$;
 -- 127 DispoInfoList: the names of the product planning types (what each row of tdProductPlanning plans).
-CREATE TABLE IF NOT EXISTS tdProductPlanningTypes (TypeID integer PRIMARY KEY, TypeName varchar(100));
-INSERT INTO tdProductPlanningTypes VALUES (0, 'Auftrag'), (1, 'Bestellung'), (2, 'Fertigungsauftrag'), (4, 'Reservierung'), (5, 'Manueller Bedarf'),
+INSERT INTO tdProductPlanningTypes (TypeID, TypeName) VALUES (0, 'Auftrag'), (1, 'Bestellung'), (2, 'Fertigungsauftrag'), (4, 'Reservierung'), (5, 'Manueller Bedarf'),
   (6, 'Rahmenbestellung'), (7, 'Rahmenauftrag'), (8, 'Rahmenbestellung Abruf'), (9, 'eBay-Auktion') ON CONFLICT DO NOTHING;
 -- ---------------------------------------------------------------------------------------------
 -- QuickWins: 034 CRM.Devices (a new purchase order sets the supplier of its device), 095
@@ -4594,6 +4639,14 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
 ALTER TABLE tdAttributeTargets ADD COLUMN IF NOT EXISTS EntitySubType integer NOT NULL DEFAULT 0;
 ALTER TABLE tdAttributes ADD COLUMN IF NOT EXISTS FieldLength integer NOT NULL DEFAULT 0;
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS NewsletterRegistrationState integer NOT NULL DEFAULT 0;
+-- The price-list run's log (a header a run, a position a changed price) and the prospect groups
+-- whose tree the prospects' selection takes in with its subgroups.
+CREATE TABLE IF NOT EXISTS tdPriceListFastChangeLog (LogID integer PRIMARY KEY, UserName varchar(50), ChangeDate timestamp,
+  LogDesc varchar(255), PriceListID integer);
+CREATE TABLE IF NOT EXISTS tdPriceListFastChangeLogPos (LogPosID integer PRIMARY KEY, LogID integer, ProductID integer,
+  VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, OldPrice numeric(19,4), NewPrice numeric(19,4));
+CREATE TABLE IF NOT EXISTS tdProspectGroups (ProspectGroupName varchar(50) PRIMARY KEY, ProspectGroupDesc varchar(255),
+  ProspectGroupTree varchar(255), TemplateCustomer integer NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- left-out files back in the build: the reports InputTimes (126) and SalesWeekReportRep (125) by
@@ -5465,8 +5518,6 @@ CREATE TABLE IF NOT EXISTS tdPPSOrderPosTimes (PPSOrderPosTimeID integer PRIMARY
   WorkProcessID integer NOT NULL DEFAULT 0, BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPPSJournalTimes (PPSJournalTimeID integer PRIMARY KEY, PPSOrderPosID integer NOT NULL DEFAULT 0,
   BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdResourceGroups (ResourceGroupID integer PRIMARY KEY, ResourceGroupDesc varchar(255),
-  IsComprehensiveSurvey smallint NOT NULL DEFAULT 0);
 ALTER TABLE tdPPSOrderWorkplanPositions ADD COLUMN IF NOT EXISTS WorkProcessID integer NOT NULL DEFAULT 0;
 -- The order boards (main orders of the division, the sub-orders of a main order, an order's
 -- positions in their order with their work plan positions) weigh the booked time of each position
@@ -5902,7 +5953,6 @@ CREATE TABLE IF NOT EXISTS tdPPSOrderDeleteJournalPos (PPSOrderID integer, PPSOr
 -- The invoice line list (PurchaseOrderPosFinacialList): the positions of the financial order types
 -- with their cost center, cost objective, tax key, expense code and account ('--' where a line has
 -- no tax key or expense code).
-CREATE TABLE IF NOT EXISTS tdExpenseCodesProd (ExpenseCode varchar(20) PRIMARY KEY, ExpenseCodeDesc varchar(100));
 CREATE OR REPLACE VIEW vwPurchaseOrderPosFinancialList AS SELECT po.OrderID, po.OrderNumber, po.SupplierNumber, po.SupplierGroup, po.BookingDate,
   pop.OrderPosID, pop.PosNumber, pop.ProductID, pop.ProductNumber, pop.Name1, pop.Name2, pop.Quantity, pop.Unit, pop.Price, pop.PriceS, pop.DiscountS,
   cc.CostCenterNumber AS CostCenter, pop.CostCenter AS CostCenterID, co.CostObjectiveNumber AS CostObjective, pop.CostObjective AS CostObjectiveID,
@@ -5996,7 +6046,6 @@ ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS PhoneNr2 varchar(50), ADD COLUMN
   ADD COLUMN IF NOT EXISTS Communication1 varchar(100), ADD COLUMN IF NOT EXISTS Communication2 varchar(100),
   ADD COLUMN IF NOT EXISTS Communication3 varchar(100), ADD COLUMN IF NOT EXISTS Communication4 varchar(100),
   ADD COLUMN IF NOT EXISTS ContactGroup varchar(50), ADD COLUMN IF NOT EXISTS ContactTitle varchar(50);
-CREATE TABLE IF NOT EXISTS tdContactGroups (ContactGroupName varchar(50) PRIMARY KEY, ContactGroupDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdRevenueCodesAddr (RevenueCode integer PRIMARY KEY, RevenueCodeDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdExpenseCodesAddr (ExpenseCode integer PRIMARY KEY, ExpenseCodeDesc varchar(100));
 ALTER TABLE tdGroupAccounts ADD COLUMN IF NOT EXISTS GroupAccountName varchar(50), ADD COLUMN IF NOT EXISTS GroupAccountDesc varchar(100);
@@ -6016,7 +6065,6 @@ ALTER TABLE tdProductSuppliers ADD COLUMN IF NOT EXISTS PriceUnit numeric(19,4) 
 -- edition, its representatives and delivery conditions.
 ALTER TABLE tdBankDataS ADD COLUMN IF NOT EXISTS SEPAMandat varchar(50), ADD COLUMN IF NOT EXISTS SEPADate timestamp;
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS Representative integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DeliveryCondition varchar(50);
-CREATE TABLE IF NOT EXISTS tdDeliveryConditions (DeliveryCondName varchar(50) PRIMARY KEY, DeliveryCondDesc varchar(100));
 -- The address lists' inactive prospects; the project lists' sub-groups (the group tree).
 ALTER TABLE tdProspects ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdProjectGroups ADD COLUMN IF NOT EXISTS ProjectGroupTree varchar(255);
@@ -6234,3 +6282,124 @@ INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, Busine
   (2604, 'DataSourceDialog', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.DataSourceDialog'),
   (2605, 'DataSourceParam', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.DataSourceParam')
   ON CONFLICT DO NOTHING;
+-- ---------------------------------------------------------------------------------------------
+-- 093 BusinessTasks.Base.RestApi (issue 30): the columns that the entity sets read of rows other
+-- parts make (support cases, devices, time entries, contacts, production orders, sales order
+-- positions, resources).
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdSupportCases ADD COLUMN IF NOT EXISTS SupportDepartment integer DEFAULT 0, ADD COLUMN IF NOT EXISTS SupportSource integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CustomerState integer DEFAULT 0, ADD COLUMN IF NOT EXISTS IsActive smallint DEFAULT -1,
+  ADD COLUMN IF NOT EXISTS ProjectID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferenceAddressID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TakingUser varchar(50);
+ALTER TABLE tdDevices ADD COLUMN IF NOT EXISTS DeviceStateID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
+  ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS CustomerID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS LocationAddressID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ProjectID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CustomerProductNumber varchar(100), ADD COLUMN IF NOT EXISTS CustomerProductName1 varchar(255),
+  ADD COLUMN IF NOT EXISTS CustomerProductName2 varchar(255), ADD COLUMN IF NOT EXISTS CustomerProductSerialNumber varchar(100),
+  ADD COLUMN IF NOT EXISTS MemoText text, ADD COLUMN IF NOT EXISTS MaintenanceAgreement smallint DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesOrderContractID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS PurchaseDate timestamp,
+  ADD COLUMN IF NOT EXISTS Guarantee smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS GuaranteeTimeMonth integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ServiceIntervalDays integer DEFAULT 0;
+ALTER TABLE tdHiringTimes ADD COLUMN IF NOT EXISTS Price numeric(19,4) DEFAULT 0;
+ALTER TABLE tdHiringTimeTypes ADD COLUMN IF NOT EXISTS ProductID integer DEFAULT 0;
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS ContactGroup varchar(50), ADD COLUMN IF NOT EXISTS ContactTitle varchar(50),
+  ADD COLUMN IF NOT EXISTS NewsletterReferenceID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS NewsletterReferenceType integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS NewsletterRegistrationComment varchar(255), ADD COLUMN IF NOT EXISTS NewsletterRegistrationDate timestamp,
+  ADD COLUMN IF NOT EXISTS Anniversary timestamp, ADD COLUMN IF NOT EXISTS CarPhone varchar(50), ADD COLUMN IF NOT EXISTS PhoneNr2 varchar(50),
+  ADD COLUMN IF NOT EXISTS Communication1 varchar(255), ADD COLUMN IF NOT EXISTS Communication2 varchar(255), ADD COLUMN IF NOT EXISTS Communication3 varchar(255),
+  ADD COLUMN IF NOT EXISTS Communication4 varchar(255), ADD COLUMN IF NOT EXISTS PositionText varchar(100);
+ALTER TABLE tdPPSOrders ADD COLUMN IF NOT EXISTS PriorityID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS VersionID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ComponentID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS VariantID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BaseDecimals integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ParentPPSOrderID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS StockSessionID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehouseIn integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesOrderPosID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ReservationID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PlanningType integer DEFAULT 0, ADD COLUMN IF NOT EXISTS MainPPSOrderID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderSubLevel integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ProjectID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ScrapProductID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ScrapVariantID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ScrapWarehouseID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferenceSalesOrderID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesOrderPosCombID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS MainSalesOrderPosID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CommissionWarehouseID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS IsChangedSubOrder smallint DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS IsManualRemoving smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS IsTemporary smallint DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PPSVariantMatching smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,6) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS UnitConversion numeric(19,6) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ScrapPercentage numeric(19,6) DEFAULT 0, ADD COLUMN IF NOT EXISTS ScrapQuantity numeric(19,6) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderUnit varchar(50), ADD COLUMN IF NOT EXISTS BaseUnit varchar(50),
+  ADD COLUMN IF NOT EXISTS ComponentNumber varchar(50), ADD COLUMN IF NOT EXISTS OrderPosPrefix varchar(50),
+  ADD COLUMN IF NOT EXISTS ScrapUnit varchar(50), ADD COLUMN IF NOT EXISTS NextStartdate timestamp, ADD COLUMN IF NOT EXISTS NextEnddate timestamp;
+ALTER TABLE tdPPSOrderConfigTemplates ADD COLUMN IF NOT EXISTS ConfigShortDesc varchar(100);
+ALTER TABLE tdPPSOrderWorkplanPositions ADD COLUMN IF NOT EXISTS WorkProcessID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS PPSOrderPosTimeID integer DEFAULT 0;
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PosCompleted smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS PosCompleted1 smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductType integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50), ADD COLUMN IF NOT EXISTS RevenueCode varchar(10), ADD COLUMN IF NOT EXISTS SalesAccountID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Weight numeric(19,4) DEFAULT 0;
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50);
+ALTER TABLE tdResources ADD COLUMN IF NOT EXISTS InActive smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS ResourceGroupID integer DEFAULT 0;
+ALTER TABLE tdProjects ADD COLUMN IF NOT EXISTS BudgetHours numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS CreationDate timestamp,
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ProposalQuantity numeric(19,4) DEFAULT 0;
+ALTER TABLE tdProductStates ADD COLUMN IF NOT EXISTS StateDesc varchar(255);
+ALTER TABLE tdProductSuppliers ADD COLUMN IF NOT EXISTS PriceGroup varchar(50), ADD COLUMN IF NOT EXISTS BundleQuantity numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Comment varchar(255), ADD COLUMN IF NOT EXISTS DescriptionText text,
+  ADD COLUMN IF NOT EXISTS ExternalProduction integer DEFAULT 0, ADD COLUMN IF NOT EXISTS MinQuantity numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderUnit varchar(50), ADD COLUMN IF NOT EXISTS PriceDecimals integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PriceUnit numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS ProcurementTime integer DEFAULT 0;
+ALTER TABLE tdCharges ADD COLUMN IF NOT EXISTS ChargeName varchar(100), ADD COLUMN IF NOT EXISTS ChargeDescription varchar(255);
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS AccessFlag integer DEFAULT 0, ADD COLUMN IF NOT EXISTS AdressSource varchar(100),
+  ADD COLUMN IF NOT EXISTS CarPhone varchar(50), ADD COLUMN IF NOT EXISTS DivisionNr integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PhoneNrPrivate varchar(50);
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS CostCenter integer DEFAULT 0, ADD COLUMN IF NOT EXISTS CostObjective integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Representative integer DEFAULT 0, ADD COLUMN IF NOT EXISTS DefaultDiscount numeric(19,4) DEFAULT 0;
+ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS CostCenter integer DEFAULT 0, ADD COLUMN IF NOT EXISTS CostObjective integer DEFAULT 0;
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS TaxNumber varchar(50);
+ALTER TABLE tdPurchaseOrders ADD COLUMN IF NOT EXISTS AdressTitle varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
+  ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS ContactID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ContactName varchar(100), ADD COLUMN IF NOT EXISTS CreationDate timestamp,
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS Language varchar(10), ADD COLUMN IF NOT EXISTS Name1 varchar(100),
+  ADD COLUMN IF NOT EXISTS Name2 varchar(100), ADD COLUMN IF NOT EXISTS ReferenceSign varchar(100),
+  ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50), ADD COLUMN IF NOT EXISTS ShipmentCondition varchar(50),
+  ADD COLUMN IF NOT EXISTS StockSessionID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS Street varchar(100),
+  ADD COLUMN IF NOT EXISTS Street2 varchar(100), ADD COLUMN IF NOT EXISTS TourID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ValidTo timestamp,
+  ADD COLUMN IF NOT EXISTS VATNumber varchar(50), ADD COLUMN IF NOT EXISTS WeightSum numeric(19,4) DEFAULT 0;
+ALTER TABLE tdPurchaseOrderPos ADD COLUMN IF NOT EXISTS PosCompleted integer DEFAULT 0, ADD COLUMN IF NOT EXISTS PosCompleted1 integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ProductType integer DEFAULT 0, ADD COLUMN IF NOT EXISTS RepresentativeGroup varchar(50),
+  ADD COLUMN IF NOT EXISTS RepresentativeID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS Weight numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Weights numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS WeightUnit varchar(50);
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS AdressTitle varchar(50), ADD COLUMN IF NOT EXISTS ContactName varchar(100),
+  ADD COLUMN IF NOT EXISTS DeliveryCondition varchar(50), ADD COLUMN IF NOT EXISTS Name2 varchar(100),
+  ADD COLUMN IF NOT EXISTS OrderSumCashDiscountable numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS ReferencePurchaseOrderID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ShipmentCondition varchar(50), ADD COLUMN IF NOT EXISTS Street2 varchar(100),
+  ADD COLUMN IF NOT EXISTS ValutaDate timestamp, ADD COLUMN IF NOT EXISTS VATNumber varchar(50);
+ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS BalanceCarry numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CreditAmount numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS DebitAmount numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CurrUnit varchar(10);
+ALTER TABLE tdBookingSessionPos ADD COLUMN IF NOT EXISTS TaxAmount numeric(19,4) DEFAULT 0;
+ALTER TABLE tdBookingSessionPosSplit ADD COLUMN IF NOT EXISTS TaxAmount numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS TaxKey integer DEFAULT 0;
+ALTER TABLE tdOpenItemsDebtMain ADD COLUMN IF NOT EXISTS MemoText text;
+ALTER TABLE tdOpenItemsCredMain ADD COLUMN IF NOT EXISTS MemoText text;
+ALTER TABLE tdBookingJournalCostAcc ADD COLUMN IF NOT EXISTS PosID integer, ADD COLUMN IF NOT EXISTS BookingPeriod integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BalanceCarry numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS BalanceCarryInternal numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CreditAmount numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS DebitAmount numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CurrUnit varchar(10);
+ALTER TABLE tdCostCenter ADD COLUMN IF NOT EXISTS CostCenterDesc varchar(255), ADD COLUMN IF NOT EXISTS CostManager varchar(50);
+ALTER TABLE tdCostObjectives ADD COLUMN IF NOT EXISTS CostObjectiveDesc varchar(255), ADD COLUMN IF NOT EXISTS CostManager varchar(50);
+ALTER TABLE tdProductionOrders ADD COLUMN IF NOT EXISTS Description varchar(255);
+ALTER TABLE tdStockMovementTypes ADD COLUMN IF NOT EXISTS MovementName varchar(100);
+ALTER TABLE tdVisits ADD COLUMN IF NOT EXISTS VisitDuration numeric(19,4) DEFAULT 0;
+ALTER TABLE tdSalesContacts ADD COLUMN IF NOT EXISTS AccessFlag integer DEFAULT 0;
+ALTER TABLE tdWarehouses ADD COLUMN IF NOT EXISTS AddressID integer DEFAULT 0;
+ALTER TABLE tdCentralTransactors ADD COLUMN IF NOT EXISTS TransactorName varchar(100), ADD COLUMN IF NOT EXISTS TransactorDesc varchar(255);
+ALTER TABLE tdPPSOrderPositions ADD COLUMN IF NOT EXISTS BaseDecimals integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS BaseUnit varchar(50),
+  ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
+  ADD COLUMN IF NOT EXISTS ExternalProduction integer DEFAULT 0, ADD COLUMN IF NOT EXISTS IsPrintable integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OverlapQuantity numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS ReduceQuantityType integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ReferenceKeyVersionID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS WorkcenterID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BaseComponentQuantity numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS ExternalProductID integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ExternalSupplierID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS ExternalUnitConverionFormula varchar(255),
+  ADD COLUMN IF NOT EXISTS ExternalVariantID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS KeepTogether integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS KeepTogetherState2 integer DEFAULT 0, ADD COLUMN IF NOT EXISTS KeepTogetherState3 integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS KeepTogetherState4 integer DEFAULT 0, ADD COLUMN IF NOT EXISTS KeepTogetherState5 integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OrderPosIndex integer DEFAULT 0, ADD COLUMN IF NOT EXISTS PosDecimals integer DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PosNumber varchar(50), ADD COLUMN IF NOT EXISTS PosQuantity numeric(19,4) DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS UnitConversion numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehouseOut integer DEFAULT 0;
+ALTER TABLE tdComponentPosExternalProductionTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(255);
