@@ -2153,7 +2153,7 @@ ALTER TABLE tdDimensionValues ADD COLUMN IF NOT EXISTS DocumentID integer NOT NU
 CREATE TABLE IF NOT EXISTS tdOrderTexts (TextID integer PRIMARY KEY, TextDesc varchar(255), DivisionNr integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdOrderTextLanguages (TextID integer, Language varchar(10), TextContent text);
 CREATE TABLE IF NOT EXISTS tdKnowledgeBase (KnowledgeBaseID integer PRIMARY KEY, EntryDesc varchar(255), EntryQuestion text, EntryReply text);
-CREATE TABLE IF NOT EXISTS tdWebShopCustomers (CustomerID integer, WebShopID integer, WebShopEMail varchar(255), PRIMARY KEY (CustomerID, WebShopID));
+CREATE TABLE IF NOT EXISTS tdWebShopCustomers (CustomerID integer, WebShopID integer, WebShopEMail varchar(255), WebEMail varchar(255), PRIMARY KEY (CustomerID, WebShopID));
 ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS LastSearchCache text;
 CREATE TABLE IF NOT EXISTS tdWebShopProductDesc (ProductID integer, Language varchar(10), WebDescription text);
 ALTER TABLE tdWebShopProductDocuments ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS PosID integer NOT NULL DEFAULT 0,
@@ -4285,9 +4285,11 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('CalculationSchemes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'calculation/schemes/table.xml', 'tdCalculationSchemes', 'SchemeID', 1, 1),
   ('CalculationSchemes', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Calculation', NULL, NULL, NULL, 0, 0) ON CONFLICT DO NOTHING;
 -- A saved web-shop product catalog renders its detail page (014) into a cache row per shop language.
-CREATE TABLE IF NOT EXISTS tdWebshop (WebshopID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdWebshop (WebshopID integer PRIMARY KEY, IsOnline smallint NOT NULL DEFAULT 0);
 ALTER TABLE tdWebshop ADD COLUMN IF NOT EXISTS Modulation varchar(100);
-CREATE TABLE IF NOT EXISTS tdWebshopLanguages (WebShopID integer, ShopLanguage varchar(10), PRIMARY KEY (WebShopID, ShopLanguage));
+CREATE TABLE IF NOT EXISTS tdWebshopLanguages (WebShopID integer, ShopLanguage varchar(10), HTMLHeaderCache text, HTMLLinkListCache text,
+  HTMLDetailProductListCache text, HTMLDetailProductListEntryCache text, HTMLDetailProductDetailCache text, HTMLAdditionalPart1 text,
+  HTMLAdditionalPart2 text, HTMLStyles text, HTMLDetailSubGroupEntryCache text, PRIMARY KEY (WebShopID, ShopLanguage));
 CREATE TABLE IF NOT EXISTS tdWebshopLanguagesCatalogs (WebShopID integer, ShopLanguage varchar(10), CatalogID integer, HTMLDetailProductDetailCache text,
   PRIMARY KEY (WebShopID, ShopLanguage, CatalogID));
 CREATE TABLE IF NOT EXISTS tdWebShopImageReference (ImageID integer PRIMARY KEY, ImageDesc varchar(255), WebShopID integer, ImageType integer, language varchar(10));
@@ -4949,6 +4951,35 @@ INSERT INTO tsSettings (Setting, SettingValue) VALUES ('EMail_Support', 'support
 -- The shop's texts (memos) by type and language, e.g. the thanks text.
 CREATE TABLE IF NOT EXISTS tdWebShopMemoReference (WebShopID integer NOT NULL, MemoType integer NOT NULL, MemoID integer NOT NULL, MemoPos integer NOT NULL DEFAULT 0,
   Language varchar(10));
+-- The shop's page (web/Shop/Shop.aspx, ASPWebShopTable.gbWriteTable): shop 14 is online in language D
+-- and starts with its news (start action 1); its page parts (content rows by type, ASPShopConfigMain
+-- builds the language caches from them), texts by memo ID, the outside sites a start entity shows.
+INSERT INTO tdWebshop (WebshopID, IsOnline) VALUES (14, -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebshopLanguages (WebShopID, ShopLanguage) VALUES (14, 'D') ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdWebShopStartAction (WebShopID integer NOT NULL, ActionID integer NOT NULL, ActionPos integer NOT NULL DEFAULT 0);
+INSERT INTO tdWebShopStartAction (WebShopID, ActionID, ActionPos) SELECT 14, 1, 0 WHERE NOT EXISTS (SELECT 1 FROM tdWebShopStartAction WHERE WebShopID = 14);
+CREATE TABLE IF NOT EXISTS tdWebShopEntitySites (ShopID integer NOT NULL, WebEntity integer NOT NULL, SiteIDLinkList integer NOT NULL DEFAULT 0, SiteIDDetail integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWebShopExternalSites (SiteID integer PRIMARY KEY, SiteUrl varchar(255));
+CREATE TABLE IF NOT EXISTS tdWebShopContent (WebShopID integer NOT NULL, Type integer NOT NULL, ColumnID integer NOT NULL DEFAULT 0, RowID integer NOT NULL DEFAULT 0,
+  ContentID integer NOT NULL DEFAULT 0, Content text, RowTags varchar(255), ColumnTags varchar(255), NewRow smallint NOT NULL DEFAULT 0,
+  NewColumn smallint NOT NULL DEFAULT 0, WidthSpan integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWebShopMemos (MemoID integer PRIMARY KEY, MemoContent text);
+INSERT INTO tdWebShopMemos (MemoID, MemoContent) VALUES (3001401, '<P>Neu im Shop 14: die Lampe</P>'), (3001402, '<P>Es gelten die AGB des Shops 14.</P>'),
+  (3001403, '<P>Lieferung binnen 3 Tagen.</P>') ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopMemoReference (WebShopID, MemoType, MemoID, MemoPos, Language) SELECT 14, t, m, p, 'D' FROM (VALUES (3, 3001401, 1), (1, 3001402, 1), (1, 3001403, 2)) v(t, m, p)
+  WHERE NOT EXISTS (SELECT 1 FROM tdWebShopMemoReference WHERE MemoID = 3001401);
+-- A web-shop customer's password (kept encrypted), which the shop sends on request to his shop
+-- e-mail or else his address's (sender: shop property 390); the server process that sends it to
+-- the customers of a number range (shop 1); customers 3001401 (with mail) and 3001402 (without).
+CREATE TABLE IF NOT EXISTS tdWebshopCustomerPassword (CustomerID integer PRIMARY KEY, CustomerPWD varchar(255));
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('SendWebshopPWDProcess', 'dorrador.FrontendApp.Webshop.ASPWebshop', 'dorrador.FrontendApp.Webshop.ASPWebshop.SendWebshopPWDProcess', 50) ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, Country, EMail, Language) VALUES (3001401, 'A-30-1401', 'Anna Shop', 'DE', 'anna30@example.org', 'D'),
+  (3001402, 'A-30-1402', 'Bert Shop', 'DE', NULL, 'D') ON CONFLICT DO NOTHING;
+INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID, PaymentConditions) VALUES
+  (3001401, 3001401, 'K-30-1401', 'EUR', 0, 1, 'DE', 1401, 1401), (3001402, 3001402, 'K-30-1402', 'EUR', 0, 1, 'DE', 1401, 1401) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopCustomers (CustomerID, WebShopID, WebEMail) VALUES (3001401, 14, 'anna30.shop@example.org'), (3001402, 14, NULL) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 390, 'shop14@example.org'), (1, 390, 'shop1@example.org') ON CONFLICT DO NOTHING;
 
 -- 114 BusinessTasks.PrintServices.OrderMailing: the order-mailing batch by its process name, the
 -- mailing log it writes (one batch per run, one row per order), and mail template 11401 (sender
