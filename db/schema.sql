@@ -4963,6 +4963,9 @@ CREATE TABLE IF NOT EXISTS tdWebShopExternalSites (SiteID integer PRIMARY KEY, S
 CREATE TABLE IF NOT EXISTS tdWebShopContent (WebShopID integer NOT NULL, Type integer NOT NULL, ColumnID integer NOT NULL DEFAULT 0, RowID integer NOT NULL DEFAULT 0,
   ContentID integer NOT NULL DEFAULT 0, Content text, RowTags varchar(255), ColumnTags varchar(255), NewRow smallint NOT NULL DEFAULT 0,
   NewColumn smallint NOT NULL DEFAULT 0, WidthSpan integer NOT NULL DEFAULT 0);
+-- Shop 14's product detail: number, name, price and basket button, one row each.
+INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 14, 4, 1, r, r, c, -1, -1
+  FROM (VALUES (1, '$105$'), (2, '$100$'), (3, '$102$'), (4, '$104$')) v(r, c) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 14 AND Type = 4);
 CREATE TABLE IF NOT EXISTS tdWebShopMemos (MemoID integer PRIMARY KEY, MemoContent text);
 INSERT INTO tdWebShopMemos (MemoID, MemoContent) VALUES (3001401, '<P>Neu im Shop 14: die Lampe</P>'), (3001402, '<P>Es gelten die AGB des Shops 14.</P>'),
   (3001403, '<P>Lieferung binnen 3 Tagen.</P>') ON CONFLICT DO NOTHING;

@@ -1,0 +1,193 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Web
+Imports Xunit
+Imports dorrador.Sys.Data
+Imports dorrador.Sys.Main
+Imports dorrador.FrontendApp.Webshop.ASPWebshop
+
+' 014's shop jobs through its page (web/Shop/Shop.aspx hands the request to
+' ASPWebShopTable.gbWriteTable): shop 14 (online, language D) with its start action, texts,
+' product detail and the password mail; the password server process from its row.
+Public Class ASPWebshopJobs30Tests
+    Private Const sClient = "wf00000000-0000-0000-0000-000000000001"
+
+    ' A request of the visitor to the shop's page: the query and, when given, the posted form.
+    Private Class ShopRequest
+        Inherits HttpWorkerRequest
+        Private ReadOnly msQuery As String, mabyForm As Byte()
+        Public Sub New(sQuery As String, sForm As String)
+            msQuery = "ClientID=" & sClient & "&" & sQuery
+            If sForm IsNot Nothing Then mabyForm = Text.Encoding.UTF8.GetBytes(sForm)
+        End Sub
+        Public Overrides Function GetKnownRequestHeader(index As Integer) As String
+            If mabyForm Is Nothing Then Return Nothing
+            If index = HeaderContentType Then Return "application/x-www-form-urlencoded"
+            If index = HeaderContentLength Then Return CStr(mabyForm.Length)
+            Return Nothing
+        End Function
+        Public Overrides Function GetPreloadedEntityBody() As Byte()
+            Return mabyForm
+        End Function
+        Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
+            Return True
+        End Function
+        Public Overrides Function GetHttpVerbName() As String
+            Return If(mabyForm Is Nothing, "GET", "POST")
+        End Function
+        Public Overrides Function GetUriPath() As String
+            Return "/Shop/Shop.aspx"
+        End Function
+        Public Overrides Function GetFilePath() As String
+            Return "/Shop/Shop.aspx"
+        End Function
+        Public Overrides Function GetAppPath() As String
+            Return "/"
+        End Function
+        Public Overrides Function GetAppPathTranslated() As String
+            Return IO.Path.GetTempPath()
+        End Function
+        Public Overrides Function GetQueryString() As String
+            Return msQuery
+        End Function
+        Public Overrides Function GetRawUrl() As String
+            Return "/Shop/Shop.aspx?" & msQuery
+        End Function
+        Public Overrides Function GetHttpVersion() As String
+            Return "HTTP/1.1"
+        End Function
+        Public Overrides Function GetRemoteAddress() As String
+            Return "127.0.0.1"
+        End Function
+        Public Overrides Function GetRemotePort() As Integer
+            Return 0
+        End Function
+        Public Overrides Function GetLocalAddress() As String
+            Return "127.0.0.1"
+        End Function
+        Public Overrides Function GetLocalPort() As Integer
+            Return 80
+        End Function
+        Public Overrides Sub SendStatus(statusCode As Integer, statusDescription As String)
+        End Sub
+        Public Overrides Sub SendKnownResponseHeader(index As Integer, value As String)
+        End Sub
+        Public Overrides Sub SendUnknownResponseHeader(name As String, value As String)
+        End Sub
+        Public Overrides Sub SendResponseFromMemory(data() As Byte, length As Integer)
+        End Sub
+        Public Overrides Sub SendResponseFromFile(filename As String, offset As Long, length As Long)
+        End Sub
+        Public Overrides Sub SendResponseFromFile(handle As IntPtr, offset As Long, length As Long)
+        End Sub
+        Public Overrides Sub FlushResponse(finalFlush As Boolean)
+        End Sub
+        Public Overrides Sub EndOfRequest()
+        End Sub
+    End Class
+
+    ' The page the shop writes for one request, as Shop.aspx has it written.
+    Private Shared Function msPage(sQuery As String, Optional sForm As String = Nothing) As String
+        Dim oWriter As New IO.StringWriter
+        Assert.True(New ASPWebShopTable().gbWriteTable(goSession(sClient), New HttpContext(New ShopRequest(sQuery, sForm)).Request, Nothing, New HttpResponse(oWriter)))
+        Return oWriter.ToString()
+    End Function
+
+    ' One SMTP session on 127.0.0.1:25 (the server a mail goes to when none is set), answered
+    ' throughout; what DATA carries, decoded from base64 where it is so.
+    Private Shared Function msReceiveMail(oListener As TcpListener) As String
+        Using oClient = oListener.AcceptTcpClient(), oStream = oClient.GetStream(), oReader As New IO.StreamReader(oStream), oWriter As New IO.StreamWriter(oStream)
+            oWriter.AutoFlush = True
+            oWriter.Write("220 x" & vbCrLf)
+            Dim sMail As New Text.StringBuilder, bData = False, sLine As String = oReader.ReadLine()
+            While sLine IsNot Nothing
+                If bData Then
+                    If sLine = "." Then bData = False : oWriter.Write("250 ok" & vbCrLf) Else sMail.Append(sLine & vbLf)
+                ElseIf sLine.StartsWith("DATA") Then
+                    bData = True : oWriter.Write("354 go" & vbCrLf)
+                ElseIf sLine.StartsWith("QUIT") Then
+                    oWriter.Write("221 bye" & vbCrLf) : Exit While
+                Else
+                    oWriter.Write("250 ok" & vbCrLf)
+                End If
+                sLine = oReader.ReadLine()
+            End While
+            Dim sText = sMail.ToString()
+            Dim asParts = sText.Split({vbLf & vbLf}, 2, StringSplitOptions.None)
+            If sText.Contains("base64") AndAlso asParts.Length = 2 Then sText &= Text.Encoding.UTF8.GetString(Convert.FromBase64String(asParts(1).Replace(vbLf, "")))
+            Return sText
+        End Using
+    End Function
+
+    ' The start page shows the news (start action 1); the AGB page (type 2) both AGB texts in
+    ' their order.
+    <Fact>
+    Public Sub StartPageShowsTheNewsAndAGBPageItsTexts()
+        Assert.Contains("Neu im Shop 14: die Lampe", msPage("Shop=14&Type=0&Language=D"))
+        Dim sAGB = msPage("Shop=14&Type=2&Language=D")
+        Assert.True(sAGB.IndexOf("AGB des Shops 14") < sAGB.IndexOf("Lieferung binnen 3 Tagen"))
+        Assert.DoesNotContain("Neu im Shop 14", sAGB)
+    End Sub
+
+    ' The shop's saved configuration builds its page caches; the detail page (type 9) of product
+    ' 1401 then shows its number, name and net price (the template customer's price type); a
+    ' product the shop doesn't sell falls back to the start page.
+    <Fact>
+    Public Sub ProductDetailShowsTheShopProduct()
+        Assert.True(New ASPShopConfigMain().gbSaveConfiguration(goSession(sClient), 14, Nothing))
+        Dim sDetail = msPage("Shop=14&Type=9&Param=1401&Language=D")
+        Assert.Contains("WS-1401", sDetail)
+        Assert.Contains("Webshop Lampe", sDetail)
+        Assert.Contains("12,50 EUR je 1 Stk", sDetail)
+        Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=9&Param=3001499&Language=D"))
+    End Sub
+
+    ' "Send password" (cmdB2BGetPwd) with a customer number: the customer gets a new password
+    ' (kept encrypted) by mail at his shop address; an unknown number is refused.
+    <Fact>
+    Public Sub SendPasswordMailsTheCustomerHisPassword()
+        Dim oClientInfo = goSession(sClient)
+        DataMethods2.glDBDelete(oClientInfo, "tdWebshopCustomerPassword", "CustomerID=3001401")
+        Dim oListener As New TcpListener(IPAddress.Loopback, 25)
+        oListener.Start()
+        Try
+            Dim tMail = Threading.Tasks.Task.Run(Function() msReceiveMail(oListener))
+            Assert.Contains("Das Kennwort wurde an die hinterlegte Adresse versendet.", msPage("Shop=14&Type=-2&Language=D", "cmdB2BGetPwd=OK&txtB2BLoginInput=K-30-1401"))
+            Assert.True(tMail.Wait(10000))
+            Dim sPassword = New ASPWebShopItem().gsDecrypt(DataMethods.gsGetDBValue(oClientInfo, "CustomerPWD", "tdWebshopCustomerPassword", "CustomerID=3001401"))
+            Assert.NotEqual("", sPassword)
+            Assert.Contains("To: anna30.shop@example.org", tMail.Result)
+            Assert.Contains("Kennwort:" & sPassword, tMail.Result)
+        Finally
+            oListener.Stop()
+        End Try
+        Assert.Contains("Die Kundennummer ist nicht freigegeben.", msPage("Shop=14&Type=-2&Language=D", "cmdB2BGetPwd=OK&txtB2BLoginInput=K-30-9999"))
+    End Sub
+
+    ' Server process SendWebshopPWDProcess from its row: the shop customers of the number range
+    ' get their password by mail; one without any mail address is passed over.
+    <Fact>
+    Public Sub PasswordProcessMailsTheCustomersOfTheRange()
+        Dim oClientInfo = goSession(sClient)
+        Dim sProcess = "SendWebshopPWDProcess"
+        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='" & sProcess & "'")
+        Dim oListener As New TcpListener(IPAddress.Loopback, 25)
+        oListener.Start()
+        Try
+            Dim tMail = Threading.Tasks.Task.Run(Function() msReceiveMail(oListener))
+            Dim lCount As Integer, lItem As Integer, bEnd As Boolean
+            Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, sProcess, "<Params><txtCustomerFromExt>K-30-1401</txtCustomerFromExt><txtCustomerToExt>K-30-1402</txtCustomerToExt><cboCustomerGroup></cboCustomerGroup><chkSubGroups>0</chkSubGroups></Params>", lCount))
+            Assert.Equal(2, lCount)
+            While Not bEnd
+                Assert.True(ServerProcess.gbProcessItems(oClientInfo, sProcess, bEnd, lItem))
+            End While
+            Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, sProcess, False))
+            Assert.True(tMail.Wait(10000))
+            Assert.Contains("From: shop1@example.org", tMail.Result)
+            Assert.True(tMail.Result.Contains("Kundennummer:K-30-1401"), tMail.Result)
+        Finally
+            oListener.Stop()
+        End Try
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdWebshopCustomerPassword", "CustomerID=3001402"))
+    End Sub
+End Class
