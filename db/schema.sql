@@ -4971,6 +4971,33 @@ INSERT INTO tdWebShopMemos (MemoID, MemoContent) VALUES (3001401, '<P>Neu im Sho
   (3001403, '<P>Lieferung binnen 3 Tagen.</P>') ON CONFLICT DO NOTHING;
 INSERT INTO tdWebShopMemoReference (WebShopID, MemoType, MemoID, MemoPos, Language) SELECT 14, t, m, p, 'D' FROM (VALUES (3, 3001401, 1), (1, 3001402, 1), (1, 3001403, 2)) v(t, m, p)
   WHERE NOT EXISTS (SELECT 1 FROM tdWebShopMemoReference WHERE MemoID = 3001401);
+-- The shop's product groups in its link list ($4$ in a link list row), with their names per
+-- language: group WS14 (Lampen, in D "Leuchten") and WS30 of product 3001411 (no text for D).
+CREATE TABLE IF NOT EXISTS tdProductGroupDesc (ProductGroupName varchar(100) NOT NULL, Language varchar(10) NOT NULL, ProductGroupDesc varchar(255),
+  PRIMARY KEY (ProductGroupName, Language));
+INSERT INTO tdProductGroups (ProductGroupName, ProductGroupDesc) VALUES ('WS14', 'Lampen'), ('WS30', 'Schirme') ON CONFLICT DO NOTHING;
+INSERT INTO tdProductGroupDesc (ProductGroupName, Language, ProductGroupDesc) VALUES ('WS14', 'D', 'Leuchten'), ('WS14', 'E', 'Lamps') ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, ProductGroup, Name1, BaseUnit, ProductType, Taxation) VALUES
+  (3001411, 'WS-3001411', 'WS30', 'Webshop Schirm', 'Stk', 1, 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopProducts (ProductID) VALUES (3001411) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 14, 2, 1, 1, 1, '$4$', -1, -1
+  WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 14 AND Type = 2);
+-- The product list's entry (number and name of each product) as the list reads it, from shop 1.
+INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 1, 5, c, 1, c, t, -1, -1
+  FROM (VALUES (1, '$201$'), (2, '$224$')) v(c, t) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 1 AND Type = 5);
+-- The shop's add-ins (classes of outside add-in assemblies, by ID), the form buttons that start
+-- them, and which of them a shop offers.
+CREATE TABLE IF NOT EXISTS tsWebShopAddIn (AddInID integer PRIMARY KEY, AddInClass varchar(255), AddInDescription varchar(255));
+CREATE TABLE IF NOT EXISTS tsWebShopAddInAction (AddInID integer NOT NULL, ActionButton varchar(100) NOT NULL, ActionButtonVariable smallint NOT NULL DEFAULT 0,
+  ShowB2B smallint NOT NULL DEFAULT 0, IsPayment smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWebShopAddIns (WebShopID integer NOT NULL, AddInID integer NOT NULL, AddInDescription varchar(255), PRIMARY KEY (WebShopID, AddInID));
+-- The meta tags the shop writes into its pages' head when shop property 343 (automatic tags) is
+-- on (type 0), and into a product detail's when property 62 is (type 9); a tag without value is
+-- left out.
+CREATE TABLE IF NOT EXISTS tdWebshopMetatags (MetatagType integer NOT NULL DEFAULT 0, TagName varchar(100) NOT NULL, TagValue varchar(1000));
+INSERT INTO tdWebshopMetatags (MetatagType, TagName, TagValue) SELECT t, n, v FROM (VALUES (0, 'keywords', 'Lampen, Leuchten'), (0, 'author', NULL),
+  (9, 'description', 'Lampen aus Shop 14')) x(t, n, v) WHERE NOT EXISTS (SELECT 1 FROM tdWebshopMetatags WHERE TagName = 'keywords');
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 343, '-1'), (14, 62, '-1') ON CONFLICT DO NOTHING;
 -- A web-shop customer's password (kept encrypted), which the shop sends on request to his shop
 -- e-mail or else his address's (sender: shop property 390); the server process that sends it to
 -- the customers of a number range (shop 1); customers 3001401 (with mail) and 3001402 (without).
@@ -4983,6 +5010,8 @@ INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, Pr
   (3001401, 3001401, 'K-30-1401', 'EUR', 0, 1, 'DE', 1401, 1401), (3001402, 3001402, 'K-30-1402', 'EUR', 0, 1, 'DE', 1401, 1401) ON CONFLICT DO NOTHING;
 INSERT INTO tdWebShopCustomers (CustomerID, WebShopID, WebEMail) VALUES (3001401, 14, 'anna30.shop@example.org'), (3001402, 14, NULL) ON CONFLICT DO NOTHING;
 INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 390, 'shop14@example.org'), (1, 390, 'shop1@example.org') ON CONFLICT DO NOTHING;
+-- Shop 14's customers may log in (B2B login optional, property 17) with number and password.
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 17, '1') ON CONFLICT DO NOTHING;
 
 -- 114 BusinessTasks.PrintServices.OrderMailing: the order-mailing batch by its process name, the
 -- mailing log it writes (one batch per run, one row per order), and mail template 11401 (sender

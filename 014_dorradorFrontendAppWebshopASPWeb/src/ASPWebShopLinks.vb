@@ -452,7 +452,7 @@ Public Class ASPWebShopLinks
       sFont = sFont & 1
 
       Select Case lEntityType
-        Case wfEnumEntityType.wfEntityTypeAdditionalPart
+        Case wfEnumEntityType.wfEntityTypeAdditionalPart, wfEnumEntityType.wfEntityTypeLinkList
           Dim sTmpGroup As String
           oFS.bAppend("<TR class=""" & sClass & """><TD class=""" & sClass & """>")
           ' The group name is URL-encoded for additional-part links; the header branch passes it

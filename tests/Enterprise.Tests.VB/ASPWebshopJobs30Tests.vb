@@ -88,8 +88,8 @@ Public Class ASPWebshopJobs30Tests
 
     ' The page the shop writes for one request, as Shop.aspx has it written.
     Private Shared Function msPage(sQuery As String, Optional sForm As String = Nothing) As String
-        Dim oWriter As New IO.StringWriter
-        Assert.True(New ASPWebShopTable().gbWriteTable(goSession(sClient), New HttpContext(New ShopRequest(sQuery, sForm)).Request, Nothing, New HttpResponse(oWriter)))
+        Dim oWriter As New IO.StringWriter, oContext As New HttpContext(New ShopRequest(sQuery, sForm))
+        Assert.True(New ASPWebShopTable().gbWriteTable(goSession(sClient), oContext.Request, oContext.Server, New HttpResponse(oWriter)))
         Return oWriter.ToString()
     End Function
 
@@ -142,6 +142,19 @@ Public Class ASPWebshopJobs30Tests
         Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=9&Param=3001499&Language=D"))
     End Sub
 
+    ' The link list's product groups ($4$) under their names in the page's language, or else
+    ' their own; a group's link leads to the product list of its products alone.
+    <Fact>
+    Public Sub ProductGroupsLeadToTheirProductLists()
+        Assert.True(New ASPShopConfigMain().gbSaveConfiguration(goSession(sClient), 14, Nothing))
+        Dim sStart = msPage("Shop=14&Type=0&Language=D")
+        Assert.Contains("Type=1&Param=WS14&Group=WS14&Language=D""><font class=""clsTDLinkListFont1"" ><NOBR>Leuchten</NOBR>", sStart)
+        Assert.Contains("<NOBR>Schirme</NOBR>", sStart)
+        Dim sList = msPage("Shop=14&Type=1&Param=WS30&Group=WS30&Language=D")
+        Assert.Contains("Webshop Schirm", sList)
+        Assert.DoesNotContain("Webshop Lampe", sList)
+    End Sub
+
     ' "Send password" (cmdB2BGetPwd) with a customer number: the customer gets a new password
     ' (kept encrypted) by mail at his shop address; an unknown number is refused.
     <Fact>
@@ -162,6 +175,25 @@ Public Class ASPWebshopJobs30Tests
             oListener.Stop()
         End Try
         Assert.Contains("Die Kundennummer ist nicht freigegeben.", msPage("Shop=14&Type=-2&Language=D", "cmdB2BGetPwd=OK&txtB2BLoginInput=K-30-9999"))
+    End Sub
+
+    ' Login (cmdB2BLogin, optional in shop 14) through the standard modulation's B2BLogin: a
+    ' wrong password logs nobody in; number and password log the customer in for the session.
+    <Fact>
+    Public Sub CustomerLogsInWithNumberAndPassword()
+        Dim oClientInfo = goSession(sClient)
+        DataMethods2.glDBDelete(oClientInfo, "tdWebshopCustomerPassword", "CustomerID=3001401")
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebshopCustomerPassword (CustomerID, CustomerPWD) VALUES (3001401, @PWD)", New QueryParams("PWD", New ASPWebShopItem().gsEncrypt("geheim30")))
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        Try
+            msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=falsch")
+            Assert.Equal("", ClientValues.gsGetClientValue(oClientInfo, "WebShopLoginInfo", ""))
+            Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=geheim30"))
+            Assert.Equal("K-30-1401", ClientValues.gsGetClientValue(oClientInfo, "WebShopLoginInfo", ""))
+            Assert.Equal(3001401, ClientValues.glGetClientValue(oClientInfo, "WebShopCustomerID", 0))
+        Finally
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
     End Sub
 
     ' Server process SendWebshopPWDProcess from its row: the shop customers of the number range
