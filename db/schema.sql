@@ -4985,6 +4985,14 @@ INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Conte
 -- The product list's entry (number and name of each product) as the list reads it, from shop 1.
 INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 1, 5, c, 1, c, t, -1, -1
   FROM (VALUES (1, '$201$'), (2, '$224$')) v(c, t) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 1 AND Type = 5);
+-- Shop 14 also takes credit cards (condition 3001401): the card types of the payment page's combo,
+-- each with the check its number must pass (1: Luhn check digit).
+CREATE TABLE IF NOT EXISTS tdCreditCards (CreditCardID varchar(20) PRIMARY KEY, CreditCardDesc varchar(100), CheckType integer NOT NULL DEFAULT 0);
+INSERT INTO tdCreditCards (CreditCardID, CreditCardDesc, CheckType) VALUES ('VISA30', 'Visa', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tsDataCombo (DataComboName, SourceQuery) VALUES ('CreditCards', 'SELECT CreditCardID, CreditCardDesc FROM tdCreditCards ORDER BY CreditCardDesc') ON CONFLICT DO NOTHING;
+INSERT INTO tdCollectionTypes (CollectionTypeID, CollectionTypeDesc, IsCreditCard) VALUES ('KK30', 'Kreditkarte', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdPaymentConditions (ConditionID, ConditionDesc, CollectionType, PaymentTarget) VALUES (3001401, 'Kreditkarte', 'KK30', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopPaymentConditions (WebShopID, ConditionID) VALUES (14, 3001401) ON CONFLICT DO NOTHING;
 -- The shop's add-ins (classes of outside add-in assemblies, by ID), the form buttons that start
 -- them, and which of them a shop offers.
 CREATE TABLE IF NOT EXISTS tsWebShopAddIn (AddInID integer PRIMARY KEY, AddInClass varchar(255), AddInDescription varchar(255));

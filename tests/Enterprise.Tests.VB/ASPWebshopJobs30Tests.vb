@@ -196,6 +196,27 @@ Public Class ASPWebshopJobs30Tests
         End Try
     End Sub
 
+    ' Paying by credit card (condition 3001401): after cart and address the payment step refuses a
+    ' number that fails its card type's check (Visa: Luhn) and takes a right one to the final page,
+    ' which shows the card.
+    <Fact>
+    Public Sub CreditCardNumberIsCheckedByItsCardType()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        Try
+            msPage("Shop=14&Type=-2&Language=D", "cmdAdd=OK&ProductID1401=1&HIDDEN1401=Webshop+Lampe")
+            msPage("Shop=14&Type=-2&Language=D", "cmdPayment=OK&HIDDENCurrentAction=6&cboAddressTitel=Herr&txtName1=Max+Karte&txtStreet=Hauptstr.+1&txtPostalCode=10115&txtCity=Berlin&cboCountries=DE")
+            Dim sCard = "cmdFinal=OK&HIDDENCurrentAction=7&optPayment=3001401&cboCreditCard3001401=VISA30&txtCardCheckNumber3001401=123&txtValidToMonth3001401=12&txtValidToYear3001401=30&txtCardNumber3001401="
+            Assert.Contains("Ihre Kreditkartennummer ist ungültig.", msPage("Shop=14&Type=-2&Language=D", sCard & "4111111111111112"))
+            Dim sFinal = msPage("Shop=14&Type=-2&Language=D", sCard & "4111111111111111")
+            Assert.DoesNotContain("Ihre Kreditkartennummer ist ungültig.", sFinal)
+            Assert.Contains("Visa", sFinal)
+            Assert.Contains("4111111111111111", sFinal)
+        Finally
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
     ' Server process SendWebshopPWDProcess from its row: the shop customers of the number range
     ' get their password by mail; one without any mail address is passed over.
     <Fact>
