@@ -4993,6 +4993,10 @@ INSERT INTO tsDataCombo (DataComboName, SourceQuery) VALUES ('CreditCards', 'SEL
 INSERT INTO tdCollectionTypes (CollectionTypeID, CollectionTypeDesc, IsCreditCard) VALUES ('KK30', 'Kreditkarte', -1) ON CONFLICT DO NOTHING;
 INSERT INTO tdPaymentConditions (ConditionID, ConditionDesc, CollectionType, PaymentTarget) VALUES (3001401, 'Kreditkarte', 'KK30', 0) ON CONFLICT DO NOTHING;
 INSERT INTO tdWebShopPaymentConditions (WebShopID, ConditionID) VALUES (14, 3001401) ON CONFLICT DO NOTHING;
+-- The shop's images by type and language (13: the AGB page's background) and their files.
+CREATE TABLE IF NOT EXISTS tdWebShopImages (ImageID integer PRIMARY KEY, ImagePath varchar(255));
+INSERT INTO tdWebShopImages (ImageID, ImagePath) VALUES (3001401, 'agb30.gif') ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopImageReference (ImageID, ImageDesc, WebShopID, ImageType, language) VALUES (3001401, 'AGB', 14, 13, 'D') ON CONFLICT DO NOTHING;
 -- The shop's add-ins (classes of outside add-in assemblies, by ID), the form buttons that start
 -- them, and which of them a shop offers.
 CREATE TABLE IF NOT EXISTS tsWebShopAddIn (AddInID integer PRIMARY KEY, AddInClass varchar(255), AddInDescription varchar(255));

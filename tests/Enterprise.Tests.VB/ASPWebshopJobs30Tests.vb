@@ -119,19 +119,25 @@ Public Class ASPWebshopJobs30Tests
         End Using
     End Function
 
-    ' The start page shows the news (start action 1); the AGB page (type 2) both AGB texts in
-    ' their order.
+    ' The start page shows the news (start action 1) and the shop's keywords tag, not the one
+    ' without value; the AGB page (type 2) both AGB texts in their order on its background image
+    ' from the shop's upload folder.
     <Fact>
     Public Sub StartPageShowsTheNewsAndAGBPageItsTexts()
-        Assert.Contains("Neu im Shop 14: die Lampe", msPage("Shop=14&Type=0&Language=D"))
+        Dim sStart = msPage("Shop=14&Type=0&Language=D")
+        Assert.Contains("Neu im Shop 14: die Lampe", sStart)
+        Assert.Contains("<meta Name=""keywords"" CONTENT=""Lampen, Leuchten"" >", sStart)
+        Assert.DoesNotContain("""author""", sStart)
+        Assert.DoesNotContain("agb30.gif", sStart)
         Dim sAGB = msPage("Shop=14&Type=2&Language=D")
         Assert.True(sAGB.IndexOf("AGB des Shops 14") < sAGB.IndexOf("Lieferung binnen 3 Tagen"))
         Assert.DoesNotContain("Neu im Shop 14", sAGB)
+        Assert.Matches("Background=""/CustomUpload/[^/""]+/WebShop/agb30.gif""", sAGB)
     End Sub
 
     ' The shop's saved configuration builds its page caches; the detail page (type 9) of product
-    ' 1401 then shows its number, name and net price (the template customer's price type); a
-    ' product the shop doesn't sell falls back to the start page.
+    ' 1401 then shows its number, name and net price (the template customer's price type) and the
+    ' detail's meta tags; a product the shop doesn't sell falls back to the start page.
     <Fact>
     Public Sub ProductDetailShowsTheShopProduct()
         Assert.True(New ASPShopConfigMain().gbSaveConfiguration(goSession(sClient), 14, Nothing))
@@ -139,6 +145,7 @@ Public Class ASPWebshopJobs30Tests
         Assert.Contains("WS-1401", sDetail)
         Assert.Contains("Webshop Lampe", sDetail)
         Assert.Contains("12,50 EUR je 1 Stk", sDetail)
+        Assert.Contains("<meta Name=""description"" CONTENT=""Lampen aus Shop 14"" >", sDetail)
         Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=9&Param=3001499&Language=D"))
     End Sub
 
