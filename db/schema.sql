@@ -4985,6 +4985,13 @@ INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Conte
 -- The product list's entry (number and name of each product) as the list reads it, from shop 1.
 INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 1, 5, c, 1, c, t, -1, -1
   FROM (VALUES (1, '$201$'), (2, '$224$')) v(c, t) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 1 AND Type = 5);
+-- The catalogs a shop customer may see when the shop shows logged-in customers their own catalogs
+-- only (property 367): customer 3001401 gets catalog 3001401 (product 1401), not 3001402 (3001411).
+CREATE TABLE IF NOT EXISTS tdWebshopCustomerProductCatalogs (CustomerID integer NOT NULL, CatalogID integer NOT NULL, PRIMARY KEY (CustomerID, CatalogID));
+INSERT INTO tdProductCatalogs (CatalogID, CatalogName, CatalogDesc, CatalogTree) VALUES (3001401, 'Lampen30', 'Lampen', '3001.'), (3001402, 'Schirme30', 'Schirme', '3002.')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductCatalogProducts (CatalogID, ProductID) VALUES (3001401, 1401), (3001402, 3001411) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebshopCustomerProductCatalogs (CustomerID, CatalogID) VALUES (3001401, 3001401) ON CONFLICT DO NOTHING;
 -- Shop 14 also takes credit cards (condition 3001401): the card types of the payment page's combo,
 -- each with the check its number must pass (1: Luhn check digit).
 CREATE TABLE IF NOT EXISTS tdCreditCards (CreditCardID varchar(20) PRIMARY KEY, CreditCardDesc varchar(100), CheckType integer NOT NULL DEFAULT 0);

@@ -203,6 +203,26 @@ Public Class ASPWebshopJobs30Tests
         End Try
     End Sub
 
+    ' With the shop's catalogs (default catalog, property 344) and customers kept to their own
+    ' catalogs (367), a guest sees every catalog's products, the logged-in customer those of his.
+    <Fact>
+    Public Sub LoggedInCustomerSeesHisCatalogsOnly()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 344, '3001401'), (14, 367, '-1')")
+        DataMethods2.glDBDelete(oClientInfo, "tdWebshopCustomerPassword", "CustomerID=3001401")
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebshopCustomerPassword (CustomerID, CustomerPWD) VALUES (3001401, @PWD)", New QueryParams("PWD", New ASPWebShopItem().gsEncrypt("geheim30")))
+        Try
+            Assert.Contains("Webshop Schirm", msPage("Shop=14&Type=1&Param=3001402&Group=3001402&Language=D"))
+            msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=geheim30")
+            Assert.Contains("Webshop Lampe", msPage("Shop=14&Type=1&Param=3001401&Group=3001401&Language=D"))
+            Assert.DoesNotContain("Webshop Schirm", msPage("Shop=14&Type=1&Param=3001402&Group=3001402&Language=D"))
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty IN (344,367)")
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
     ' Paying by credit card (condition 3001401): after cart and address the payment step refuses a
     ' number that fails its card type's check (Visa: Luhn) and takes a right one to the final page,
     ' which shows the card.
