@@ -135,6 +135,37 @@ Public Class ASPWebshopJobs30Tests
         Assert.Matches("Background=""/CustomUpload/[^/""]+/WebShop/agb30.gif""", sAGB)
     End Sub
 
+    ' An outside site (tdWebShopExternalSites) for the start's news entity (tdWebShopEntitySites)
+    ' takes the news's place on the start page: the shop fetches it from its address, here a
+    ' server on 127.0.0.1 that answers one request.
+    <Fact>
+    Public Sub StartNewsEntityShowsItsOutsideSite()
+        Dim oClientInfo = goSession(sClient)
+        Dim oListener As New TcpListener(IPAddress.Loopback, 0)
+        oListener.Start()
+        Try
+            Dim tServe = Threading.Tasks.Task.Run(
+                Sub()
+                    Using oClient = oListener.AcceptTcpClient(), oStream = oClient.GetStream(), oReader As New IO.StreamReader(oStream), oWriter As New IO.StreamWriter(oStream)
+                        While oReader.ReadLine() <> ""
+                        End While
+                        oWriter.Write("HTTP/1.0 200 OK" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf & "<P>Aussenseite 30</P>")
+                    End Using
+                End Sub)
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopExternalSites", "SiteID=3001401")
+            DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebShopExternalSites (SiteID, SiteUrl) VALUES (3001401, @Url)", New QueryParams("Url", "http://127.0.0.1:" & CType(oListener.LocalEndpoint, IPEndPoint).Port & "/news30.html"))
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopEntitySites (ShopID, WebEntity, SiteIDLinkList, SiteIDDetail) VALUES (14, 6, 0, 3001401)")
+            Assert.True(New ASPShopConfigMain().gbSaveConfiguration(goSession(sClient), 14, Nothing))
+            Dim sStart = msPage("Shop=14&Type=0&Language=D")
+            Assert.Contains("<P>Aussenseite 30</P>", sStart)
+            Assert.DoesNotContain("Neu im Shop 14", sStart)
+            Assert.True(tServe.Wait(10000))
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopEntitySites", "ShopID=14")
+            oListener.Stop()
+        End Try
+    End Sub
+
     ' The shop's saved configuration builds its page caches; the detail page (type 9) of product
     ' 1401 then shows its number, name and net price (the template customer's price type) and the
     ' detail's meta tags; a product the shop doesn't sell falls back to the start page.
