@@ -4980,8 +4980,16 @@ INSERT INTO tdProductGroupDesc (ProductGroupName, Language, ProductGroupDesc) VA
 INSERT INTO tdProducts (ProductID, ProductNumber, ProductGroup, Name1, BaseUnit, ProductType, Taxation) VALUES
   (3001411, 'WS-3001411', 'WS30', 'Webshop Schirm', 'Stk', 1, 1) ON CONFLICT DO NOTHING;
 INSERT INTO tdWebShopProducts (ProductID) VALUES (3001411) ON CONFLICT DO NOTHING;
-INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 14, 2, 1, 1, 1, '$4$', -1, -1
-  WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 14 AND Type = 2);
+INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 14, 2, 1, r, r, c, -1, -1
+  FROM (VALUES (1, '$4$'), (2, '$1000$')) v(r, c) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 14 AND Type = 2);
+-- The link list's first outside link ($1000$): its text (property 4000), its parameter and the
+-- outside site it shows (site 3001401, whose address the tries set).
+CREATE TABLE IF NOT EXISTS tdWebShopEntityParams (WebShopID integer NOT NULL, WebEntity integer NOT NULL, Param varchar(255), ShowCase integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (WebShopID, WebEntity));
+INSERT INTO tdWebShopEntityParams (WebShopID, WebEntity, Param, ShowCase) VALUES (14, 1000, 'Versand30', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 4000, 'Versand') ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopEntitySites (ShopID, WebEntity, SiteIDLinkList, SiteIDDetail) SELECT 14, 1000, 0, 3001401
+  WHERE NOT EXISTS (SELECT 1 FROM tdWebShopEntitySites WHERE ShopID = 14 AND WebEntity = 1000);
 -- The product list's entry (number and name of each product) as the list reads it, from shop 1.
 INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 1, 5, c, 1, c, t, -1, -1
   FROM (VALUES (1, '$201$'), (2, '$224$')) v(c, t) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 1 AND Type = 5);

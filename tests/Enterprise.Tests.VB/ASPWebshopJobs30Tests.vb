@@ -136,21 +136,24 @@ Public Class ASPWebshopJobs30Tests
     End Sub
 
     ' An outside site (tdWebShopExternalSites) for the start's news entity (tdWebShopEntitySites)
-    ' takes the news's place on the start page: the shop fetches it from its address, here a
-    ' server on 127.0.0.1 that answers one request.
+    ' takes the news's place on the start page, and the link list's outside link ($1000$, its
+    ' parameter from tdWebShopEntityParams) leads to its site: the shop fetches it from its
+    ' address, here a server on 127.0.0.1.
     <Fact>
-    Public Sub StartNewsEntityShowsItsOutsideSite()
+    Public Sub OutsideSitesOfTheStartNewsAndOfTheOutsideLink()
         Dim oClientInfo = goSession(sClient)
         Dim oListener As New TcpListener(IPAddress.Loopback, 0)
         oListener.Start()
         Try
             Dim tServe = Threading.Tasks.Task.Run(
                 Sub()
-                    Using oClient = oListener.AcceptTcpClient(), oStream = oClient.GetStream(), oReader As New IO.StreamReader(oStream), oWriter As New IO.StreamWriter(oStream)
-                        While oReader.ReadLine() <> ""
-                        End While
-                        oWriter.Write("HTTP/1.0 200 OK" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf & "<P>Aussenseite 30</P>")
-                    End Using
+                    For i = 1 To 2
+                        Using oClient = oListener.AcceptTcpClient(), oStream = oClient.GetStream(), oReader As New IO.StreamReader(oStream), oWriter As New IO.StreamWriter(oStream)
+                            While oReader.ReadLine() <> ""
+                            End While
+                            oWriter.Write("HTTP/1.0 200 OK" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf & "<P>Aussenseite 30</P>")
+                        End Using
+                    Next
                 End Sub)
             DataMethods2.glDBDelete(oClientInfo, "tdWebShopExternalSites", "SiteID=3001401")
             DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebShopExternalSites (SiteID, SiteUrl) VALUES (3001401, @Url)", New QueryParams("Url", "http://127.0.0.1:" & CType(oListener.LocalEndpoint, IPEndPoint).Port & "/news30.html"))
@@ -159,9 +162,12 @@ Public Class ASPWebshopJobs30Tests
             Dim sStart = msPage("Shop=14&Type=0&Language=D")
             Assert.Contains("<P>Aussenseite 30</P>", sStart)
             Assert.DoesNotContain("Neu im Shop 14", sStart)
+            Dim sLink = "Shop=14&Type=17&Param=Versand30&Group=&Language=D&ExternalDetail=3001401"
+            Assert.Contains(sLink & """>Versand</A>", sStart)
+            Assert.Contains("<P>Aussenseite 30</P>", msPage(sLink))
             Assert.True(tServe.Wait(10000))
         Finally
-            DataMethods2.glDBDelete(oClientInfo, "tdWebShopEntitySites", "ShopID=14")
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopEntitySites", "ShopID=14 AND WebEntity=6")
             oListener.Stop()
         End Try
     End Sub
