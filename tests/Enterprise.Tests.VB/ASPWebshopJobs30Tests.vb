@@ -222,7 +222,8 @@ Public Class ASPWebshopJobs30Tests
     End Sub
 
     ' Login (cmdB2BLogin, optional in shop 14) through the standard modulation's B2BLogin: a
-    ' wrong password logs nobody in; number and password log the customer in for the session.
+    ' wrong password logs nobody in; number and password log the customer in for the session;
+    ' logging off (cmdB2BLogoff) forgets him and writes the shop's visitor log.
     <Fact>
     Public Sub CustomerLogsInWithNumberAndPassword()
         Dim oClientInfo = goSession(sClient)
@@ -235,6 +236,10 @@ Public Class ASPWebshopJobs30Tests
             Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=geheim30"))
             Assert.Equal("K-30-1401", ClientValues.gsGetClientValue(oClientInfo, "WebShopLoginInfo", ""))
             Assert.Equal(3001401, ClientValues.glGetClientValue(oClientInfo, "WebShopCustomerID", 0))
+            Dim lLogs = DataMethods.glGetDBValue(oClientInfo, "count(*)", "tsWebshopLog", "ClientID='" & sClient & "' AND WebshopID=14")
+            msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogoff=OK")
+            Assert.Equal("", ClientValues.gsGetClientValue(oClientInfo, "WebShopLoginInfo", ""))
+            Assert.Equal(lLogs + 1, DataMethods.glGetDBValue(oClientInfo, "count(*)", "tsWebshopLog", "ClientID='" & sClient & "' AND WebshopID=14"))
         Finally
             ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         End Try
@@ -278,6 +283,29 @@ Public Class ASPWebshopJobs30Tests
             Assert.Contains("4111111111111111", sFinal)
         Finally
             ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
+    ' The feedback page (type 14) sends the visitor's text (cmdSendFeedback) by mail to the shop's
+    ' feedback address (property 347); without one it reports that the message could not go.
+    <Fact>
+    Public Sub FeedbackGoesToTheShopsAddress()
+        Dim oClientInfo = goSession(sClient)
+        DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty=347")
+        Assert.Contains("Name=""txtFeedback""", msPage("Shop=14&Type=14&Language=D"))
+        Assert.Contains("Die Nachricht konnte auf Grund eines technischen Problems nicht versendet werden.", msPage("Shop=14&Type=-2&Language=D", "cmdSendFeedback=OK&txtFeedback=Gute+Lampen"))
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 347, 'feedback14@example.org')")
+        Dim oListener As New TcpListener(IPAddress.Loopback, 25)
+        oListener.Start()
+        Try
+            Dim tMail = Threading.Tasks.Task.Run(Function() msReceiveMail(oListener))
+            Assert.Contains("Ihre Nachricht wurde erfolgreich versendet.", msPage("Shop=14&Type=-2&Language=D", "cmdSendFeedback=OK&txtFeedback=Gute+Lampen"))
+            Assert.True(tMail.Wait(10000))
+            Assert.Contains("To: feedback14@example.org", tMail.Result)
+            Assert.Contains("Gute Lampen", tMail.Result)
+        Finally
+            oListener.Stop()
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty=347")
         End Try
     End Sub
 
