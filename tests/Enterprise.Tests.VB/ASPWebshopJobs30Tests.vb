@@ -174,7 +174,8 @@ Public Class ASPWebshopJobs30Tests
 
     ' The shop's saved configuration builds its page caches; the detail page (type 9) of product
     ' 1401 then shows its number, name and net price (the template customer's price type) and the
-    ' detail's meta tags; a product the shop doesn't sell falls back to the start page.
+    ' detail's meta tags; a product the shop doesn't sell falls back to the start page; a link by
+    ' product number (Deep) finds its product (one without price "on request"), or the start page.
     <Fact>
     Public Sub ProductDetailShowsTheShopProduct()
         Assert.True(New ASPShopConfigMain().gbSaveConfiguration(goSession(sClient), 14, Nothing))
@@ -184,10 +185,15 @@ Public Class ASPWebshopJobs30Tests
         Assert.Contains("12,50 EUR je 1 Stk", sDetail)
         Assert.Contains("<meta Name=""description"" CONTENT=""Lampen aus Shop 14"" >", sDetail)
         Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=9&Param=3001499&Language=D"))
+        Dim sDeep = msPage("Shop=14&Type=9&Deep=WS-3001411&Language=D")
+        Assert.Contains("Webshop Schirm", sDeep)
+        Assert.Contains("Preis auf Anfrage", sDeep)
+        Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=9&Deep=WS-NIX&Language=D"))
     End Sub
 
     ' The link list's product groups ($4$) under their names in the page's language, or else
-    ' their own; a group's link leads to the product list of its products alone.
+    ' their own; a group's link leads to the product list of its products alone, as a search
+    ' (txtSearch) for one of them finds it alone.
     <Fact>
     Public Sub ProductGroupsLeadToTheirProductLists()
         Assert.True(New ASPShopConfigMain().gbSaveConfiguration(goSession(sClient), 14, Nothing))
@@ -197,6 +203,14 @@ Public Class ASPWebshopJobs30Tests
         Dim sList = msPage("Shop=14&Type=1&Param=WS30&Group=WS30&Language=D")
         Assert.Contains("Webshop Schirm", sList)
         Assert.DoesNotContain("Webshop Lampe", sList)
+        Dim oClientInfo = goSession(sClient)
+        Try
+            Dim sFound = msPage("Shop=14&Type=-2&Language=D", "txtSearch=Schirm&cmdSearch=OK")
+            Assert.Contains("WS-3001411", sFound)
+            Assert.DoesNotContain("WS-1401", sFound)
+        Finally
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
     End Sub
 
     ' "Send password" (cmdB2BGetPwd) with a customer number: the customer gets a new password
