@@ -4951,6 +4951,13 @@ INSERT INTO tsSettings (Setting, SettingValue) VALUES ('EMail_Support', 'support
 -- The shop's texts (memos) by type and language, e.g. the thanks text.
 CREATE TABLE IF NOT EXISTS tdWebShopMemoReference (WebShopID integer NOT NULL, MemoType integer NOT NULL, MemoID integer NOT NULL, MemoPos integer NOT NULL DEFAULT 0,
   Language varchar(10));
+-- A shop visitor's session of its own (the shop keeps his cart, login and search in its client
+-- values), as a login leaves it with today's booking date.
+INSERT INTO tsClients (ClientID, FirstAccess, LastAccess, UserInitials, ClientInfo)
+SELECT 'wf00000000-0000-0000-0000-000000003014', LOCALTIMESTAMP, LOCALTIMESTAMP, 'ADM',
+       concat_ws(chr(9), c, c, c, '1', to_char(CURRENT_DATE, 'YYYYMMDD'), '0', 'ADM', 'DE', '2', '0', '70', '', '')
+FROM (SELECT 'Provider=SQLOLEDB;Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise' AS c) s
+ON CONFLICT DO NOTHING;
 -- The shop's page (web/Shop/Shop.aspx, ASPWebShopTable.gbWriteTable): shop 14 is online in language D
 -- and starts with its news (start action 1); its page parts (content rows by type, ASPShopConfigMain
 -- builds the language caches from them), texts by memo ID, the outside sites a start entity shows.

@@ -10,7 +10,7 @@ Imports dorrador.FrontendApp.Webshop.ASPWebshop
 ' ASPWebShopTable.gbWriteTable): shop 14 (online, language D) with its start action, texts,
 ' product detail and the password mail; the password server process from its row.
 Public Class ASPWebshopJobs30Tests
-    Private Const sClient = "wf00000000-0000-0000-0000-000000000001"
+    Private Const sClient = "wf00000000-0000-0000-0000-000000003014"
 
     ' A request of the visitor to the shop's page: the query and, when given, the posted form.
     Private Class ShopRequest
@@ -133,6 +133,30 @@ Public Class ASPWebshopJobs30Tests
         Assert.True(sAGB.IndexOf("AGB des Shops 14") < sAGB.IndexOf("Lieferung binnen 3 Tagen"))
         Assert.DoesNotContain("Neu im Shop 14", sAGB)
         Assert.Matches("Background=""/CustomUpload/[^/""]+/WebShop/agb30.gif""", sAGB)
+    End Sub
+
+    ' The shop's start action (tdWebShopStartAction) decides the start page: 2 lists the products
+    ' marked as hot topics, 6 the products of the shop's default catalog (property 344).
+    <Fact>
+    Public Sub StartActionDecidesTheStartPage()
+        Dim oClientInfo = goSession(sClient)
+        Try
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopStartAction SET ActionID=2 WHERE WebShopID=14")
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopProducts SET HotTopic=-1 WHERE ProductID=1401")
+            Dim sHot = msPage("Shop=14&Type=0&Language=D")
+            Assert.Contains("WS-1401", sHot)
+            Assert.DoesNotContain("WS-3001411", sHot)
+            Assert.DoesNotContain("Neu im Shop 14", sHot)
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopStartAction SET ActionID=6 WHERE WebShopID=14")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 344, '3001402')")
+            Dim sCatalog = msPage("Shop=14&Type=0&Language=D")
+            Assert.Contains("WS-3001411", sCatalog)
+            Assert.DoesNotContain("WS-1401", sCatalog)
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopStartAction SET ActionID=1 WHERE WebShopID=14")
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopProducts SET HotTopic=0 WHERE ProductID=1401")
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty=344")
+        End Try
     End Sub
 
     ' An outside site (tdWebShopExternalSites) for the start's news entity (tdWebShopEntitySites)
