@@ -5044,8 +5044,11 @@ INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, Pr
   (3001401, 3001401, 'K-30-1401', 'EUR', 0, 1, 'DE', 1401, 1401), (3001402, 3001402, 'K-30-1402', 'EUR', 0, 1, 'DE', 1401, 1401) ON CONFLICT DO NOTHING;
 INSERT INTO tdWebShopCustomers (CustomerID, WebShopID, WebEMail) VALUES (3001401, 14, 'anna30.shop@example.org'), (3001402, 14, NULL) ON CONFLICT DO NOTHING;
 INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 390, 'shop14@example.org'), (1, 390, 'shop1@example.org') ON CONFLICT DO NOTHING;
--- Shop 14's customers may log in (B2B login optional, property 17) with number and password.
+-- Shop 14's customers may log in (B2B login optional, property 17) with number and password; the
+-- login page (where login is expected) holds number, password, button and the error text.
 INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 17, '1') ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 14, 6, 1, r, r, c, -1, -1
+  FROM (VALUES (1, '$305$'), (2, '$306$'), (3, '$302$'), (4, '$303$')) v(r, c) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 14 AND Type = 6);
 
 -- 114 BusinessTasks.PrintServices.OrderMailing: the order-mailing batch by its process name, the
 -- mailing log it writes (one batch per run, one row per order), and mail template 11401 (sender

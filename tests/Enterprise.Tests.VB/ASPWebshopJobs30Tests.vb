@@ -259,8 +259,8 @@ Public Class ASPWebshopJobs30Tests
         Assert.Contains("Die Kundennummer ist nicht freigegeben.", msPage("Shop=14&Type=-2&Language=D", "cmdB2BGetPwd=OK&txtB2BLoginInput=K-30-9999"))
     End Sub
 
-    ' Login (cmdB2BLogin, optional in shop 14) through the standard modulation's B2BLogin: a
-    ' wrong password logs nobody in; number and password log the customer in for the session;
+    ' Login (cmdB2BLogin, optional in shop 14, its form in the link list) through the standard
+    ' modulation's B2BLogin: a wrong password logs nobody in; number and password log the customer in for the session;
     ' logging off (cmdB2BLogoff) forgets him and writes the shop's visitor log.
     <Fact>
     Public Sub CustomerLogsInWithNumberAndPassword()
@@ -269,6 +269,9 @@ Public Class ASPWebshopJobs30Tests
         DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebshopCustomerPassword (CustomerID, CustomerPWD) VALUES (3001401, @PWD)", New QueryParams("PWD", New ASPWebShopItem().gsEncrypt("geheim30")))
         ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         Try
+            Dim sStart = msPage("Shop=14&Type=0&Language=D")
+            Assert.Contains("Neu im Shop 14", sStart)
+            Assert.Contains("<INPUT type=""Password"" name=""txtB2BLoginPWD"" >", sStart)
             msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=falsch")
             Assert.Equal("", ClientValues.gsGetClientValue(oClientInfo, "WebShopLoginInfo", ""))
             Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=geheim30"))
@@ -299,6 +302,29 @@ Public Class ASPWebshopJobs30Tests
             Assert.DoesNotContain("Webshop Schirm", msPage("Shop=14&Type=1&Param=3001402&Group=3001402&Language=D"))
         Finally
             DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty IN (344,367)")
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
+    ' Where login is expected (property 17 = 2), every shop page but the public ones (AGB) is the
+    ' login page until the customer logs in; a wrong password shows its message there.
+    <Fact>
+    Public Sub ExpectedLoginKeepsTheShopBehindTheLoginPage()
+        Dim oClientInfo = goSession(sClient)
+        DataMethods2.glDBDelete(oClientInfo, "tdWebshopCustomerPassword", "CustomerID=3001401")
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebshopCustomerPassword (CustomerID, CustomerPWD) VALUES (3001401, @PWD)", New QueryParams("PWD", New ASPWebShopItem().gsEncrypt("geheim30")))
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopProperties SET ShopValue='2' WHERE WebShopID=14 AND ShopProperty=17")
+        Try
+            Dim sStart = msPage("Shop=14&Type=0&Language=D")
+            Assert.Contains("<INPUT type=""Password"" name=""txtB2BLoginPWD"" >", sStart)
+            Assert.DoesNotContain("Neu im Shop 14", sStart)
+            Assert.Contains("AGB des Shops 14", msPage("Shop=14&Type=2&Language=D"))
+            Assert.Contains("Die Kundennummer oder das Kennwort ist falsch.", msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=falsch"))
+            Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=geheim30"))
+            Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=0&Language=D"))
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopProperties SET ShopValue='1' WHERE WebShopID=14 AND ShopProperty=17")
             ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         End Try
     End Sub
