@@ -2328,7 +2328,7 @@ ALTER TABLE tdDimensionValues ADD COLUMN IF NOT EXISTS DocumentID integer NOT NU
 CREATE TABLE IF NOT EXISTS tdOrderTexts (TextID integer PRIMARY KEY, TextDesc varchar(255), DivisionNr integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdOrderTextLanguages (TextID integer, Language varchar(10), TextContent text);
 CREATE TABLE IF NOT EXISTS tdKnowledgeBase (KnowledgeBaseID integer PRIMARY KEY, EntryDesc varchar(255), EntryQuestion text, EntryReply text);
-CREATE TABLE IF NOT EXISTS tdWebShopCustomers (CustomerID integer, WebShopID integer, WebShopEMail varchar(255), PRIMARY KEY (CustomerID, WebShopID));
+CREATE TABLE IF NOT EXISTS tdWebShopCustomers (CustomerID integer, WebShopID integer, WebShopEMail varchar(255), WebEMail varchar(255), PRIMARY KEY (CustomerID, WebShopID));
 ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS LastSearchCache text;
 CREATE TABLE IF NOT EXISTS tdWebShopProductDesc (ProductID integer, Language varchar(10), WebDescription text);
 ALTER TABLE tdWebShopProductDocuments ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS PosID integer NOT NULL DEFAULT 0,
@@ -4549,9 +4549,11 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('CalculationSchemes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'calculation/schemes/table.xml', 'tdCalculationSchemes', 'SchemeID', 1, 1),
   ('CalculationSchemes', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Calculation', NULL, NULL, NULL, 0, 0) ON CONFLICT DO NOTHING;
 -- A saved web-shop product catalog renders its detail page (014) into a cache row per shop language.
-CREATE TABLE IF NOT EXISTS tdWebshop (WebshopID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdWebshop (WebshopID integer PRIMARY KEY, IsOnline smallint NOT NULL DEFAULT 0);
 ALTER TABLE tdWebshop ADD COLUMN IF NOT EXISTS Modulation varchar(100);
-CREATE TABLE IF NOT EXISTS tdWebshopLanguages (WebShopID integer, ShopLanguage varchar(10), PRIMARY KEY (WebShopID, ShopLanguage));
+CREATE TABLE IF NOT EXISTS tdWebshopLanguages (WebShopID integer, ShopLanguage varchar(10), HTMLHeaderCache text, HTMLLinkListCache text,
+  HTMLDetailProductListCache text, HTMLDetailProductListEntryCache text, HTMLDetailProductDetailCache text, HTMLAdditionalPart1 text,
+  HTMLAdditionalPart2 text, HTMLStyles text, HTMLDetailSubGroupEntryCache text, PRIMARY KEY (WebShopID, ShopLanguage));
 CREATE TABLE IF NOT EXISTS tdWebshopLanguagesCatalogs (WebShopID integer, ShopLanguage varchar(10), CatalogID integer, HTMLDetailProductDetailCache text,
   PRIMARY KEY (WebShopID, ShopLanguage, CatalogID));
 CREATE TABLE IF NOT EXISTS tdWebShopImageReference (ImageID integer PRIMARY KEY, ImageDesc varchar(255), WebShopID integer, ImageType integer, language varchar(10));
@@ -5323,6 +5325,104 @@ INSERT INTO tsSettings (Setting, SettingValue) VALUES ('EMail_Support', 'support
 -- The shop's texts (memos) by type and language, e.g. the thanks text.
 CREATE TABLE IF NOT EXISTS tdWebShopMemoReference (WebShopID integer NOT NULL, MemoType integer NOT NULL, MemoID integer NOT NULL, MemoPos integer NOT NULL DEFAULT 0,
   Language varchar(10));
+-- A shop visitor's session of its own (the shop keeps his cart, login and search in its client
+-- values), as a login leaves it with today's booking date.
+INSERT INTO tsClients (ClientID, FirstAccess, LastAccess, UserInitials, ClientInfo)
+SELECT 'wf00000000-0000-0000-0000-000000003014', LOCALTIMESTAMP, LOCALTIMESTAMP, 'ADM',
+       concat_ws(chr(9), c, c, c, '1', to_char(CURRENT_DATE, 'YYYYMMDD'), '0', 'ADM', 'DE', '2', '0', '70', '', '')
+FROM (SELECT 'Provider=SQLOLEDB;Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise' AS c) s
+ON CONFLICT DO NOTHING;
+-- The shop's page (web/Shop/Shop.aspx, ASPWebShopTable.gbWriteTable): shop 14 is online in language D
+-- and starts with its news (start action 1); its page parts (content rows by type, ASPShopConfigMain
+-- builds the language caches from them), texts by memo ID, the outside sites a start entity shows.
+INSERT INTO tdWebshop (WebshopID, IsOnline) VALUES (14, -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebshopLanguages (WebShopID, ShopLanguage) VALUES (14, 'D') ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdWebShopStartAction (WebShopID integer NOT NULL, ActionID integer NOT NULL, ActionPos integer NOT NULL DEFAULT 0);
+INSERT INTO tdWebShopStartAction (WebShopID, ActionID, ActionPos) SELECT 14, 1, 0 WHERE NOT EXISTS (SELECT 1 FROM tdWebShopStartAction WHERE WebShopID = 14);
+CREATE TABLE IF NOT EXISTS tdWebShopEntitySites (ShopID integer NOT NULL, WebEntity integer NOT NULL, SiteIDLinkList integer NOT NULL DEFAULT 0, SiteIDDetail integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWebShopExternalSites (SiteID integer PRIMARY KEY, SiteUrl varchar(255));
+CREATE TABLE IF NOT EXISTS tdWebShopContent (WebShopID integer NOT NULL, Type integer NOT NULL, ColumnID integer NOT NULL DEFAULT 0, RowID integer NOT NULL DEFAULT 0,
+  ContentID integer NOT NULL DEFAULT 0, Content text, RowTags varchar(255), ColumnTags varchar(255), NewRow smallint NOT NULL DEFAULT 0,
+  NewColumn smallint NOT NULL DEFAULT 0, WidthSpan integer NOT NULL DEFAULT 0);
+-- Shop 14's product detail: number, name, price and basket button, one row each.
+INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 14, 4, 1, r, r, c, -1, -1
+  FROM (VALUES (1, '$105$'), (2, '$100$'), (3, '$102$'), (4, '$104$')) v(r, c) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 14 AND Type = 4);
+CREATE TABLE IF NOT EXISTS tdWebShopMemos (MemoID integer PRIMARY KEY, MemoContent text);
+INSERT INTO tdWebShopMemos (MemoID, MemoContent) VALUES (3001401, '<P>Neu im Shop 14: die Lampe</P>'), (3001402, '<P>Es gelten die AGB des Shops 14.</P>'),
+  (3001403, '<P>Lieferung binnen 3 Tagen.</P>') ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopMemoReference (WebShopID, MemoType, MemoID, MemoPos, Language) SELECT 14, t, m, p, 'D' FROM (VALUES (3, 3001401, 1), (1, 3001402, 1), (1, 3001403, 2)) v(t, m, p)
+  WHERE NOT EXISTS (SELECT 1 FROM tdWebShopMemoReference WHERE MemoID = 3001401);
+-- The shop's product groups in its link list ($4$ in a link list row), with their names per
+-- language: group WS14 (Lampen, in D "Leuchten") and WS30 of product 3001411 (no text for D).
+CREATE TABLE IF NOT EXISTS tdProductGroupDesc (ProductGroupName varchar(100) NOT NULL, Language varchar(10) NOT NULL, ProductGroupDesc varchar(255),
+  PRIMARY KEY (ProductGroupName, Language));
+INSERT INTO tdProductGroups (ProductGroupName, ProductGroupDesc) VALUES ('WS14', 'Lampen'), ('WS30', 'Schirme') ON CONFLICT DO NOTHING;
+INSERT INTO tdProductGroupDesc (ProductGroupName, Language, ProductGroupDesc) VALUES ('WS14', 'D', 'Leuchten'), ('WS14', 'E', 'Lamps') ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, ProductGroup, Name1, BaseUnit, ProductType, Taxation) VALUES
+  (3001411, 'WS-3001411', 'WS30', 'Webshop Schirm', 'Stk', 1, 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopProducts (ProductID) VALUES (3001411) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 14, 2, 1, r, r, c, -1, -1
+  FROM (VALUES (1, '$4$'), (2, '$1000$')) v(r, c) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 14 AND Type = 2);
+-- The link list's first outside link ($1000$): its text (property 4000), its parameter and the
+-- outside site it shows (site 3001401, whose address the tries set).
+CREATE TABLE IF NOT EXISTS tdWebShopEntityParams (WebShopID integer NOT NULL, WebEntity integer NOT NULL, Param varchar(255), ShowCase integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (WebShopID, WebEntity));
+INSERT INTO tdWebShopEntityParams (WebShopID, WebEntity, Param, ShowCase) VALUES (14, 1000, 'Versand30', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 4000, 'Versand') ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopEntitySites (ShopID, WebEntity, SiteIDLinkList, SiteIDDetail) SELECT 14, 1000, 0, 3001401
+  WHERE NOT EXISTS (SELECT 1 FROM tdWebShopEntitySites WHERE ShopID = 14 AND WebEntity = 1000);
+-- The product list's entry (number and name of each product) as the list reads it, from shop 1.
+INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 1, 5, c, 1, c, t, -1, -1
+  FROM (VALUES (1, '$201$'), (2, '$224$')) v(c, t) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 1 AND Type = 5);
+-- The catalogs a shop customer may see when the shop shows logged-in customers their own catalogs
+-- only (property 367): customer 3001401 gets catalog 3001401 (product 1401), not 3001402 (3001411).
+CREATE TABLE IF NOT EXISTS tdWebshopCustomerProductCatalogs (CustomerID integer NOT NULL, CatalogID integer NOT NULL, PRIMARY KEY (CustomerID, CatalogID));
+INSERT INTO tdProductCatalogs (CatalogID, CatalogName, CatalogDesc, CatalogTree) VALUES (3001401, 'Lampen30', 'Lampen', '3001.'), (3001402, 'Schirme30', 'Schirme', '3002.')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductCatalogProducts (CatalogID, ProductID) VALUES (3001401, 1401), (3001402, 3001411) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebshopCustomerProductCatalogs (CustomerID, CatalogID) VALUES (3001401, 3001401) ON CONFLICT DO NOTHING;
+-- Shop 14 also takes credit cards (condition 3001401): the card types of the payment page's combo,
+-- each with the check its number must pass (1: Luhn check digit).
+CREATE TABLE IF NOT EXISTS tdCreditCards (CreditCardID varchar(20) PRIMARY KEY, CreditCardDesc varchar(100), CheckType integer NOT NULL DEFAULT 0);
+INSERT INTO tdCreditCards (CreditCardID, CreditCardDesc, CheckType) VALUES ('VISA30', 'Visa', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tsDataCombo (DataComboName, SourceQuery) VALUES ('CreditCards', 'SELECT CreditCardID, CreditCardDesc FROM tdCreditCards ORDER BY CreditCardDesc') ON CONFLICT DO NOTHING;
+INSERT INTO tdCollectionTypes (CollectionTypeID, CollectionTypeDesc, IsCreditCard) VALUES ('KK30', 'Kreditkarte', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdPaymentConditions (ConditionID, ConditionDesc, CollectionType, PaymentTarget) VALUES (3001401, 'Kreditkarte', 'KK30', 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopPaymentConditions (WebShopID, ConditionID) VALUES (14, 3001401) ON CONFLICT DO NOTHING;
+-- The shop's images by type and language (13: the AGB page's background) and their files.
+CREATE TABLE IF NOT EXISTS tdWebShopImages (ImageID integer PRIMARY KEY, ImagePath varchar(255));
+INSERT INTO tdWebShopImages (ImageID, ImagePath) VALUES (3001401, 'agb30.gif') ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopImageReference (ImageID, ImageDesc, WebShopID, ImageType, language) VALUES (3001401, 'AGB', 14, 13, 'D') ON CONFLICT DO NOTHING;
+-- The shop's add-ins (classes of outside add-in assemblies, by ID), the form buttons that start
+-- them, and which of them a shop offers.
+CREATE TABLE IF NOT EXISTS tsWebShopAddIn (AddInID integer PRIMARY KEY, AddInClass varchar(255), AddInDescription varchar(255));
+CREATE TABLE IF NOT EXISTS tsWebShopAddInAction (AddInID integer NOT NULL, ActionButton varchar(100) NOT NULL, ActionButtonVariable smallint NOT NULL DEFAULT 0,
+  ShowB2B smallint NOT NULL DEFAULT 0, IsPayment smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWebShopAddIns (WebShopID integer NOT NULL, AddInID integer NOT NULL, AddInDescription varchar(255), PRIMARY KEY (WebShopID, AddInID));
+-- The meta tags the shop writes into its pages' head when shop property 343 (automatic tags) is
+-- on (type 0), and into a product detail's when property 62 is (type 9); a tag without value is
+-- left out.
+CREATE TABLE IF NOT EXISTS tdWebshopMetatags (MetatagType integer NOT NULL DEFAULT 0, TagName varchar(100) NOT NULL, TagValue varchar(1000));
+INSERT INTO tdWebshopMetatags (MetatagType, TagName, TagValue) SELECT t, n, v FROM (VALUES (0, 'keywords', 'Lampen, Leuchten'), (0, 'author', NULL),
+  (9, 'description', 'Lampen aus Shop 14')) x(t, n, v) WHERE NOT EXISTS (SELECT 1 FROM tdWebshopMetatags WHERE TagName = 'keywords');
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 343, '-1'), (14, 62, '-1') ON CONFLICT DO NOTHING;
+-- A web-shop customer's password (kept encrypted), which the shop sends on request to his shop
+-- e-mail or else his address's (sender: shop property 390); the server process that sends it to
+-- the customers of a number range (shop 1); customers 3001401 (with mail) and 3001402 (without).
+CREATE TABLE IF NOT EXISTS tdWebshopCustomerPassword (CustomerID integer PRIMARY KEY, CustomerPWD varchar(255));
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('SendWebshopPWDProcess', 'dorrador.FrontendApp.Webshop.ASPWebshop', 'dorrador.FrontendApp.Webshop.ASPWebshop.SendWebshopPWDProcess', 50) ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, Country, EMail, Language) VALUES (3001401, 'A-30-1401', 'Anna Shop', 'DE', 'anna30@example.org', 'D'),
+  (3001402, 'A-30-1402', 'Bert Shop', 'DE', NULL, 'D') ON CONFLICT DO NOTHING;
+INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID, PaymentConditions) VALUES
+  (3001401, 3001401, 'K-30-1401', 'EUR', 0, 1, 'DE', 1401, 1401), (3001402, 3001402, 'K-30-1402', 'EUR', 0, 1, 'DE', 1401, 1401) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopCustomers (CustomerID, WebShopID, WebEMail) VALUES (3001401, 14, 'anna30.shop@example.org'), (3001402, 14, NULL) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 390, 'shop14@example.org'), (1, 390, 'shop1@example.org') ON CONFLICT DO NOTHING;
+-- Shop 14's customers may log in (B2B login optional, property 17) with number and password; the
+-- login page (where login is expected) holds number, password, button and the error text.
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 17, '1') ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 14, 6, 1, r, r, c, -1, -1
+  FROM (VALUES (1, '$305$'), (2, '$306$'), (3, '$302$'), (4, '$303$')) v(r, c) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 14 AND Type = 6);
 
 -- 114 BusinessTasks.PrintServices.OrderMailing: the order-mailing batch by its process name, the
 -- mailing log it writes (one batch per run, one row per order), and mail template 11401 (sender

@@ -1,0 +1,402 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Web
+Imports Xunit
+Imports dorrador.Sys.Data
+Imports dorrador.Sys.Main
+Imports dorrador.FrontendApp.Webshop.ASPWebshop
+
+' 014's shop jobs through its page (web/Shop/Shop.aspx hands the request to
+' ASPWebShopTable.gbWriteTable): shop 14 (online, language D) with its start action, texts,
+' product detail and the password mail; the password server process from its row.
+Public Class ASPWebshopJobs30Tests
+    Private Const sClient = "wf00000000-0000-0000-0000-000000003014"
+
+    ' A request of the visitor to the shop's page: the query and, when given, the posted form.
+    Private Class ShopRequest
+        Inherits HttpWorkerRequest
+        Private ReadOnly msQuery As String, mabyForm As Byte()
+        Public Sub New(sQuery As String, sForm As String)
+            msQuery = "ClientID=" & sClient & "&" & sQuery
+            If sForm IsNot Nothing Then mabyForm = Text.Encoding.UTF8.GetBytes(sForm)
+        End Sub
+        Public Overrides Function GetKnownRequestHeader(index As Integer) As String
+            If mabyForm Is Nothing Then Return Nothing
+            If index = HeaderContentType Then Return "application/x-www-form-urlencoded"
+            If index = HeaderContentLength Then Return CStr(mabyForm.Length)
+            Return Nothing
+        End Function
+        Public Overrides Function GetPreloadedEntityBody() As Byte()
+            Return mabyForm
+        End Function
+        Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
+            Return True
+        End Function
+        Public Overrides Function GetHttpVerbName() As String
+            Return If(mabyForm Is Nothing, "GET", "POST")
+        End Function
+        Public Overrides Function GetUriPath() As String
+            Return "/Shop/Shop.aspx"
+        End Function
+        Public Overrides Function GetFilePath() As String
+            Return "/Shop/Shop.aspx"
+        End Function
+        Public Overrides Function GetAppPath() As String
+            Return "/"
+        End Function
+        Public Overrides Function GetAppPathTranslated() As String
+            Return IO.Path.GetTempPath()
+        End Function
+        Public Overrides Function GetQueryString() As String
+            Return msQuery
+        End Function
+        Public Overrides Function GetRawUrl() As String
+            Return "/Shop/Shop.aspx?" & msQuery
+        End Function
+        Public Overrides Function GetHttpVersion() As String
+            Return "HTTP/1.1"
+        End Function
+        Public Overrides Function GetRemoteAddress() As String
+            Return "127.0.0.1"
+        End Function
+        Public Overrides Function GetRemotePort() As Integer
+            Return 0
+        End Function
+        Public Overrides Function GetLocalAddress() As String
+            Return "127.0.0.1"
+        End Function
+        Public Overrides Function GetLocalPort() As Integer
+            Return 80
+        End Function
+        Public Overrides Sub SendStatus(statusCode As Integer, statusDescription As String)
+        End Sub
+        Public Overrides Sub SendKnownResponseHeader(index As Integer, value As String)
+        End Sub
+        Public Overrides Sub SendUnknownResponseHeader(name As String, value As String)
+        End Sub
+        Public Overrides Sub SendResponseFromMemory(data() As Byte, length As Integer)
+        End Sub
+        Public Overrides Sub SendResponseFromFile(filename As String, offset As Long, length As Long)
+        End Sub
+        Public Overrides Sub SendResponseFromFile(handle As IntPtr, offset As Long, length As Long)
+        End Sub
+        Public Overrides Sub FlushResponse(finalFlush As Boolean)
+        End Sub
+        Public Overrides Sub EndOfRequest()
+        End Sub
+    End Class
+
+    ' The page the shop writes for one request, as Shop.aspx has it written.
+    Private Shared Function msPage(sQuery As String, Optional sForm As String = Nothing) As String
+        Dim oWriter As New IO.StringWriter, oContext As New HttpContext(New ShopRequest(sQuery, sForm))
+        Assert.True(New ASPWebShopTable().gbWriteTable(goSession(sClient), oContext.Request, oContext.Server, New HttpResponse(oWriter)))
+        Return oWriter.ToString()
+    End Function
+
+    ' One SMTP session on 127.0.0.1:25 (the server a mail goes to when none is set), answered
+    ' throughout; what DATA carries, decoded from base64 where it is so.
+    Private Shared Function msReceiveMail(oListener As TcpListener) As String
+        Using oClient = oListener.AcceptTcpClient(), oStream = oClient.GetStream(), oReader As New IO.StreamReader(oStream), oWriter As New IO.StreamWriter(oStream)
+            oWriter.AutoFlush = True
+            oWriter.Write("220 x" & vbCrLf)
+            Dim sMail As New Text.StringBuilder, bData = False, sLine As String = oReader.ReadLine()
+            While sLine IsNot Nothing
+                If bData Then
+                    If sLine = "." Then bData = False : oWriter.Write("250 ok" & vbCrLf) Else sMail.Append(sLine & vbLf)
+                ElseIf sLine.StartsWith("DATA") Then
+                    bData = True : oWriter.Write("354 go" & vbCrLf)
+                ElseIf sLine.StartsWith("QUIT") Then
+                    oWriter.Write("221 bye" & vbCrLf) : Exit While
+                Else
+                    oWriter.Write("250 ok" & vbCrLf)
+                End If
+                sLine = oReader.ReadLine()
+            End While
+            Dim sText = sMail.ToString()
+            Dim asParts = sText.Split({vbLf & vbLf}, 2, StringSplitOptions.None)
+            If sText.Contains("base64") AndAlso asParts.Length = 2 Then sText &= Text.Encoding.UTF8.GetString(Convert.FromBase64String(asParts(1).Replace(vbLf, "")))
+            Return sText
+        End Using
+    End Function
+
+    ' The start page shows the news (start action 1) and the shop's keywords tag, not the one
+    ' without value; the AGB page (type 2) both AGB texts in their order on its background image
+    ' from the shop's upload folder.
+    <Fact>
+    Public Sub StartPageShowsTheNewsAndAGBPageItsTexts()
+        Dim sStart = msPage("Shop=14&Type=0&Language=D")
+        Assert.Contains("Neu im Shop 14: die Lampe", sStart)
+        Assert.Contains("<meta Name=""keywords"" CONTENT=""Lampen, Leuchten"" >", sStart)
+        Assert.DoesNotContain("""author""", sStart)
+        Assert.DoesNotContain("agb30.gif", sStart)
+        Dim sAGB = msPage("Shop=14&Type=2&Language=D")
+        Assert.True(sAGB.IndexOf("AGB des Shops 14") < sAGB.IndexOf("Lieferung binnen 3 Tagen"))
+        Assert.DoesNotContain("Neu im Shop 14", sAGB)
+        Assert.Matches("Background=""/CustomUpload/[^/""]+/WebShop/agb30.gif""", sAGB)
+    End Sub
+
+    ' The shop's start action (tdWebShopStartAction) decides the start page: 2 lists the products
+    ' marked as hot topics, 6 the products of the shop's default catalog (property 344).
+    <Fact>
+    Public Sub StartActionDecidesTheStartPage()
+        Dim oClientInfo = goSession(sClient)
+        Try
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopStartAction SET ActionID=2 WHERE WebShopID=14")
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopProducts SET HotTopic=-1 WHERE ProductID=1401")
+            Dim sHot = msPage("Shop=14&Type=0&Language=D")
+            Assert.Contains("WS-1401", sHot)
+            Assert.DoesNotContain("WS-3001411", sHot)
+            Assert.DoesNotContain("Neu im Shop 14", sHot)
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopStartAction SET ActionID=6 WHERE WebShopID=14")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 344, '3001402')")
+            Dim sCatalog = msPage("Shop=14&Type=0&Language=D")
+            Assert.Contains("WS-3001411", sCatalog)
+            Assert.DoesNotContain("WS-1401", sCatalog)
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopStartAction SET ActionID=1 WHERE WebShopID=14")
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopProducts SET HotTopic=0 WHERE ProductID=1401")
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty=344")
+        End Try
+    End Sub
+
+    ' An outside site (tdWebShopExternalSites) for the start's news entity (tdWebShopEntitySites)
+    ' takes the news's place on the start page, and the link list's outside link ($1000$, its
+    ' parameter from tdWebShopEntityParams) leads to its site: the shop fetches it from its
+    ' address, here a server on 127.0.0.1.
+    <Fact>
+    Public Sub OutsideSitesOfTheStartNewsAndOfTheOutsideLink()
+        Dim oClientInfo = goSession(sClient)
+        Dim oListener As New TcpListener(IPAddress.Loopback, 0)
+        oListener.Start()
+        Try
+            Dim tServe = Threading.Tasks.Task.Run(
+                Sub()
+                    For i = 1 To 2
+                        Using oClient = oListener.AcceptTcpClient(), oStream = oClient.GetStream(), oReader As New IO.StreamReader(oStream), oWriter As New IO.StreamWriter(oStream)
+                            While oReader.ReadLine() <> ""
+                            End While
+                            oWriter.Write("HTTP/1.0 200 OK" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf & "<P>Aussenseite 30</P>")
+                        End Using
+                    Next
+                End Sub)
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopExternalSites", "SiteID=3001401")
+            DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebShopExternalSites (SiteID, SiteUrl) VALUES (3001401, @Url)", New QueryParams("Url", "http://127.0.0.1:" & CType(oListener.LocalEndpoint, IPEndPoint).Port & "/news30.html"))
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopEntitySites (ShopID, WebEntity, SiteIDLinkList, SiteIDDetail) VALUES (14, 6, 0, 3001401)")
+            Assert.True(New ASPShopConfigMain().gbSaveConfiguration(goSession(sClient), 14, Nothing))
+            Dim sStart = msPage("Shop=14&Type=0&Language=D")
+            Assert.Contains("<P>Aussenseite 30</P>", sStart)
+            Assert.DoesNotContain("Neu im Shop 14", sStart)
+            Dim sLink = "Shop=14&Type=17&Param=Versand30&Group=&Language=D&ExternalDetail=3001401"
+            Assert.Contains(sLink & """>Versand</A>", sStart)
+            Assert.Contains("<P>Aussenseite 30</P>", msPage(sLink))
+            Assert.True(tServe.Wait(10000))
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopEntitySites", "ShopID=14 AND WebEntity=6")
+            oListener.Stop()
+        End Try
+    End Sub
+
+    ' The shop's saved configuration builds its page caches; the detail page (type 9) of product
+    ' 1401 then shows its number, name and net price (the template customer's price type) and the
+    ' detail's meta tags; a product the shop doesn't sell falls back to the start page; a link by
+    ' product number (Deep) finds its product (one without price "on request"), or the start page.
+    <Fact>
+    Public Sub ProductDetailShowsTheShopProduct()
+        Assert.True(New ASPShopConfigMain().gbSaveConfiguration(goSession(sClient), 14, Nothing))
+        Dim sDetail = msPage("Shop=14&Type=9&Param=1401&Language=D")
+        Assert.Contains("WS-1401", sDetail)
+        Assert.Contains("Webshop Lampe", sDetail)
+        Assert.Contains("12,50 EUR je 1 Stk", sDetail)
+        Assert.Contains("<meta Name=""description"" CONTENT=""Lampen aus Shop 14"" >", sDetail)
+        Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=9&Param=3001499&Language=D"))
+        Dim sDeep = msPage("Shop=14&Type=9&Deep=WS-3001411&Language=D")
+        Assert.Contains("Webshop Schirm", sDeep)
+        Assert.Contains("Preis auf Anfrage", sDeep)
+        Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=9&Deep=WS-NIX&Language=D"))
+    End Sub
+
+    ' The link list's product groups ($4$) under their names in the page's language, or else
+    ' their own; a group's link leads to the product list of its products alone, as a search
+    ' (txtSearch) for one of them finds it alone.
+    <Fact>
+    Public Sub ProductGroupsLeadToTheirProductLists()
+        Assert.True(New ASPShopConfigMain().gbSaveConfiguration(goSession(sClient), 14, Nothing))
+        Dim sStart = msPage("Shop=14&Type=0&Language=D")
+        Assert.Contains("Type=1&Param=WS14&Group=WS14&Language=D""><font class=""clsTDLinkListFont1"" ><NOBR>Leuchten</NOBR>", sStart)
+        Assert.Contains("<NOBR>Schirme</NOBR>", sStart)
+        Dim sList = msPage("Shop=14&Type=1&Param=WS30&Group=WS30&Language=D")
+        Assert.Contains("Webshop Schirm", sList)
+        Assert.DoesNotContain("Webshop Lampe", sList)
+        Dim oClientInfo = goSession(sClient)
+        Try
+            Dim sFound = msPage("Shop=14&Type=-2&Language=D", "txtSearch=Schirm&cmdSearch=OK")
+            Assert.Contains("WS-3001411", sFound)
+            Assert.DoesNotContain("WS-1401", sFound)
+        Finally
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
+    ' "Send password" (cmdB2BGetPwd) with a customer number: the customer gets a new password
+    ' (kept encrypted) by mail at his shop address; an unknown number is refused.
+    <Fact>
+    Public Sub SendPasswordMailsTheCustomerHisPassword()
+        Dim oClientInfo = goSession(sClient)
+        DataMethods2.glDBDelete(oClientInfo, "tdWebshopCustomerPassword", "CustomerID=3001401")
+        Dim oListener As New TcpListener(IPAddress.Loopback, 25)
+        oListener.Start()
+        Try
+            Dim tMail = Threading.Tasks.Task.Run(Function() msReceiveMail(oListener))
+            Assert.Contains("Das Kennwort wurde an die hinterlegte Adresse versendet.", msPage("Shop=14&Type=-2&Language=D", "cmdB2BGetPwd=OK&txtB2BLoginInput=K-30-1401"))
+            Assert.True(tMail.Wait(10000))
+            Dim sPassword = New ASPWebShopItem().gsDecrypt(DataMethods.gsGetDBValue(oClientInfo, "CustomerPWD", "tdWebshopCustomerPassword", "CustomerID=3001401"))
+            Assert.NotEqual("", sPassword)
+            Assert.Contains("To: anna30.shop@example.org", tMail.Result)
+            Assert.Contains("Kennwort:" & sPassword, tMail.Result)
+        Finally
+            oListener.Stop()
+        End Try
+        Assert.Contains("Die Kundennummer ist nicht freigegeben.", msPage("Shop=14&Type=-2&Language=D", "cmdB2BGetPwd=OK&txtB2BLoginInput=K-30-9999"))
+    End Sub
+
+    ' Login (cmdB2BLogin, optional in shop 14, its form in the link list) through the standard
+    ' modulation's B2BLogin: a wrong password logs nobody in; number and password log the customer in for the session;
+    ' logging off (cmdB2BLogoff) forgets him and writes the shop's visitor log.
+    <Fact>
+    Public Sub CustomerLogsInWithNumberAndPassword()
+        Dim oClientInfo = goSession(sClient)
+        DataMethods2.glDBDelete(oClientInfo, "tdWebshopCustomerPassword", "CustomerID=3001401")
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebshopCustomerPassword (CustomerID, CustomerPWD) VALUES (3001401, @PWD)", New QueryParams("PWD", New ASPWebShopItem().gsEncrypt("geheim30")))
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        Try
+            Dim sStart = msPage("Shop=14&Type=0&Language=D")
+            Assert.Contains("Neu im Shop 14", sStart)
+            Assert.Contains("<INPUT type=""Password"" name=""txtB2BLoginPWD"" >", sStart)
+            msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=falsch")
+            Assert.Equal("", ClientValues.gsGetClientValue(oClientInfo, "WebShopLoginInfo", ""))
+            Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=geheim30"))
+            Assert.Equal("K-30-1401", ClientValues.gsGetClientValue(oClientInfo, "WebShopLoginInfo", ""))
+            Assert.Equal(3001401, ClientValues.glGetClientValue(oClientInfo, "WebShopCustomerID", 0))
+            Dim lLogs = DataMethods.glGetDBValue(oClientInfo, "count(*)", "tsWebshopLog", "ClientID='" & sClient & "' AND WebshopID=14")
+            msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogoff=OK")
+            Assert.Equal("", ClientValues.gsGetClientValue(oClientInfo, "WebShopLoginInfo", ""))
+            Assert.Equal(lLogs + 1, DataMethods.glGetDBValue(oClientInfo, "count(*)", "tsWebshopLog", "ClientID='" & sClient & "' AND WebshopID=14"))
+        Finally
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
+    ' With the shop's catalogs (default catalog, property 344) and customers kept to their own
+    ' catalogs (367), a guest sees every catalog's products, the logged-in customer those of his.
+    <Fact>
+    Public Sub LoggedInCustomerSeesHisCatalogsOnly()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 344, '3001401'), (14, 367, '-1')")
+        DataMethods2.glDBDelete(oClientInfo, "tdWebshopCustomerPassword", "CustomerID=3001401")
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebshopCustomerPassword (CustomerID, CustomerPWD) VALUES (3001401, @PWD)", New QueryParams("PWD", New ASPWebShopItem().gsEncrypt("geheim30")))
+        Try
+            Assert.Contains("Webshop Schirm", msPage("Shop=14&Type=1&Param=3001402&Group=3001402&Language=D"))
+            msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=geheim30")
+            Assert.Contains("Webshop Lampe", msPage("Shop=14&Type=1&Param=3001401&Group=3001401&Language=D"))
+            Assert.DoesNotContain("Webshop Schirm", msPage("Shop=14&Type=1&Param=3001402&Group=3001402&Language=D"))
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty IN (344,367)")
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
+    ' Where login is expected (property 17 = 2), every shop page but the public ones (AGB) is the
+    ' login page until the customer logs in; a wrong password shows its message there.
+    <Fact>
+    Public Sub ExpectedLoginKeepsTheShopBehindTheLoginPage()
+        Dim oClientInfo = goSession(sClient)
+        DataMethods2.glDBDelete(oClientInfo, "tdWebshopCustomerPassword", "CustomerID=3001401")
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebshopCustomerPassword (CustomerID, CustomerPWD) VALUES (3001401, @PWD)", New QueryParams("PWD", New ASPWebShopItem().gsEncrypt("geheim30")))
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopProperties SET ShopValue='2' WHERE WebShopID=14 AND ShopProperty=17")
+        Try
+            Dim sStart = msPage("Shop=14&Type=0&Language=D")
+            Assert.Contains("<INPUT type=""Password"" name=""txtB2BLoginPWD"" >", sStart)
+            Assert.DoesNotContain("Neu im Shop 14", sStart)
+            Assert.Contains("AGB des Shops 14", msPage("Shop=14&Type=2&Language=D"))
+            Assert.Contains("Die Kundennummer oder das Kennwort ist falsch.", msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=falsch"))
+            Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=geheim30"))
+            Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=0&Language=D"))
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopProperties SET ShopValue='1' WHERE WebShopID=14 AND ShopProperty=17")
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
+    ' Paying by credit card (condition 3001401): after cart and address the payment step refuses a
+    ' number that fails its card type's check (Visa: Luhn) and takes a right one to the final page,
+    ' which shows the card.
+    <Fact>
+    Public Sub CreditCardNumberIsCheckedByItsCardType()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        Try
+            msPage("Shop=14&Type=-2&Language=D", "cmdAdd=OK&ProductID1401=1&HIDDEN1401=Webshop+Lampe")
+            msPage("Shop=14&Type=-2&Language=D", "cmdPayment=OK&HIDDENCurrentAction=6&cboAddressTitel=Herr&txtName1=Max+Karte&txtStreet=Hauptstr.+1&txtPostalCode=10115&txtCity=Berlin&cboCountries=DE")
+            Dim sCard = "cmdFinal=OK&HIDDENCurrentAction=7&optPayment=3001401&cboCreditCard3001401=VISA30&txtCardCheckNumber3001401=123&txtValidToMonth3001401=12&txtValidToYear3001401=30&txtCardNumber3001401="
+            Assert.Contains("Ihre Kreditkartennummer ist ungültig.", msPage("Shop=14&Type=-2&Language=D", sCard & "4111111111111112"))
+            Dim sFinal = msPage("Shop=14&Type=-2&Language=D", sCard & "4111111111111111")
+            Assert.DoesNotContain("Ihre Kreditkartennummer ist ungültig.", sFinal)
+            Assert.Contains("Visa", sFinal)
+            Assert.Contains("4111111111111111", sFinal)
+        Finally
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
+    ' The feedback page (type 14) sends the visitor's text (cmdSendFeedback) by mail to the shop's
+    ' feedback address (property 347); without one it reports that the message could not go.
+    <Fact>
+    Public Sub FeedbackGoesToTheShopsAddress()
+        Dim oClientInfo = goSession(sClient)
+        DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty=347")
+        Assert.Contains("Name=""txtFeedback""", msPage("Shop=14&Type=14&Language=D"))
+        Assert.Contains("Die Nachricht konnte auf Grund eines technischen Problems nicht versendet werden.", msPage("Shop=14&Type=-2&Language=D", "cmdSendFeedback=OK&txtFeedback=Gute+Lampen"))
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 347, 'feedback14@example.org')")
+        Dim oListener As New TcpListener(IPAddress.Loopback, 25)
+        oListener.Start()
+        Try
+            Dim tMail = Threading.Tasks.Task.Run(Function() msReceiveMail(oListener))
+            Assert.Contains("Ihre Nachricht wurde erfolgreich versendet.", msPage("Shop=14&Type=-2&Language=D", "cmdSendFeedback=OK&txtFeedback=Gute+Lampen"))
+            Assert.True(tMail.Wait(10000))
+            Assert.Contains("To: feedback14@example.org", tMail.Result)
+            Assert.Contains("Gute Lampen", tMail.Result)
+        Finally
+            oListener.Stop()
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty=347")
+        End Try
+    End Sub
+
+    ' Server process SendWebshopPWDProcess from its row: the shop customers of the number range
+    ' get their password by mail; one without any mail address is passed over.
+    <Fact>
+    Public Sub PasswordProcessMailsTheCustomersOfTheRange()
+        Dim oClientInfo = goSession(sClient)
+        Dim sProcess = "SendWebshopPWDProcess"
+        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='" & sProcess & "'")
+        Dim oListener As New TcpListener(IPAddress.Loopback, 25)
+        oListener.Start()
+        Try
+            Dim tMail = Threading.Tasks.Task.Run(Function() msReceiveMail(oListener))
+            Dim lCount As Integer, lItem As Integer, bEnd As Boolean
+            Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, sProcess, "<Params><txtCustomerFromExt>K-30-1401</txtCustomerFromExt><txtCustomerToExt>K-30-1402</txtCustomerToExt><cboCustomerGroup></cboCustomerGroup><chkSubGroups>0</chkSubGroups></Params>", lCount))
+            Assert.Equal(2, lCount)
+            While Not bEnd
+                Assert.True(ServerProcess.gbProcessItems(oClientInfo, sProcess, bEnd, lItem))
+            End While
+            Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, sProcess, False))
+            Assert.True(tMail.Wait(10000))
+            Assert.Contains("From: shop1@example.org", tMail.Result)
+            Assert.True(tMail.Result.Contains("Kundennummer:K-30-1401"), tMail.Result)
+        Finally
+            oListener.Stop()
+        End Try
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdWebshopCustomerPassword", "CustomerID=3001402"))
+    End Sub
+End Class
