@@ -4850,6 +4850,58 @@ INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, ActionID, ActionText,
   SELECT * FROM (VALUES (660101, 1, 1, 101, 'Auftrag $ORDERNUMBER$', 'ColWidth:100;RowHeight:1;'),
     (660102, 1, 1, 0, 'Bezeichnung', 'ColWidth:100;RowHeight:0,5;'), (660102, 2, 1, 101, '$NAME1$', 'ColWidth:100;RowHeight:0,5;')) v(a, b, c, d, e, f)
   WHERE NOT EXISTS (SELECT 1 FROM tdPrintFormsMemberContent WHERE MemberID IN (660101, 660102));
+-- A SmartReport's documents per language and division (tdSmartReportDocuments: background and
+-- appended PDFs, footer texts that 071 adds to the order, the carry-over text template that 069
+-- fills); the printers of a print form (per user, user group or '*' default, form 0 for all
+-- forms) and of a SmartReport (per user, group or none, report -1 for all); in server print
+-- mode "web" (ServerPrintPath) the prints wait as documents in tsServerPrintWeb for the
+-- transfer client; with MakeOrderDocuments each print is kept in the order archive
+-- (tdOrderArchiveDocuments); a form font's character size factors (tdPrintFormFonts).
+-- Issue 26's report 2605001 prints sales orders of order type 2605 (069's section): the header
+-- with the order's delivery condition and footer text, a row per position with its duty rate
+-- number; order type 2605 server-prints with form 2605001 and report 2605001.
+CREATE TABLE IF NOT EXISTS tdSmartReportDocuments (SmartReportID integer, LanguageID varchar(10), DivisionNr integer NOT NULL DEFAULT 0,
+  AddFooterText text, AddFooterTextPre text, ResolveCombinations smallint NOT NULL DEFAULT 0, OrderCarrierText varchar(255),
+  PDFBackGroundDoc integer NOT NULL DEFAULT 0, PDFAppendDoc integer NOT NULL DEFAULT 0, PDFBackGroundDocFirstPage integer NOT NULL DEFAULT 0);
+-- The order's header and footer texts, which 071 hands the report as columns of the order.
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS HeaderText text, ADD COLUMN IF NOT EXISTS FooterText text;
+CREATE TABLE IF NOT EXISTS tdPrintFormPrinters (FormID integer NOT NULL DEFAULT 0, UserName varchar(50) NOT NULL DEFAULT '',
+  UserGroups varchar(100) NOT NULL DEFAULT '', PrinterPath varchar(255));
+CREATE TABLE IF NOT EXISTS tdSmartReportPrinterPaths (ReportID integer, Username varchar(50), Usergroup varchar(100), PrinterPath varchar(255));
+CREATE TABLE IF NOT EXISTS tsServerPrintWeb (FileID integer PRIMARY KEY, FileName varchar(150), DocumentID integer NOT NULL DEFAULT 0,
+  PrinterPath varchar(255), UserName varchar(50), DivisionNr integer NOT NULL DEFAULT 0, DoNotDelete smallint NOT NULL DEFAULT 0,
+  Submitted smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdOrderArchiveDocuments (PosID integer PRIMARY KEY, OrderID integer, OrderType integer, FormID integer NOT NULL DEFAULT 0,
+  SmartReportID integer NOT NULL DEFAULT 0, DocumentID integer);
+CREATE TABLE IF NOT EXISTS tdPrintFormFonts (FontName varchar(100) PRIMARY KEY, CharWidthFactor numeric(10,5), CharHeightFactor numeric(10,5));
+INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, ReportName) VALUES (2605001, 'Auftrag 2605', 210, 297, 'Order2605')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportPageSettings (ReportID, BorderRight, BorderLeft, BorderTop, BorderBottom, FontFamily, FontSize)
+  VALUES (2605001, 10, 10, 10, 10, 'Arial', '10pt') ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportSections (SectionID, ReportID, SectionDesc, SectionHeight, PosIndex, SectionType, ParentSectionID, DataSource, IsMainDataSource, GUID) VALUES
+  (2605001, 2605001, 'Kopf', 20, 1, 1, 0, NULL, 0, 'sr-2605001'),
+  (2605002, 2605001, 'Positionen', 0, 2, 5, 0, '4;SalesOrderPos', 0, 'sr-2605002'),
+  (2605003, 2605001, 'Zeile', 6, 1, 7, 2605002, NULL, 0, 'sr-2605003'),
+  (2605004, 2605001, 'Auftrag', 0, 3, 5, 0, '4;SalesOrder', -1, 'sr-2605004') ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldLeft, FieldWidth, FieldHeight, FieldDesc) VALUES
+  (2605001, 2605001, 2, 0, 0, 60, 6, 'Lieferbedingung'), (2605002, 2605001, 2, 8, 0, 100, 6, 'Fußtext'),
+  (2605003, 2605003, 2, 0, 0, 40, 6, 'Artikel'), (2605004, 2605003, 2, 0, 50, 40, 6, 'Zolltarif'), (2605005, 2605003, 2, 0, 100, 30, 6, 'Preis')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) SELECT * FROM (VALUES (2605001, 'DataField', 'cf_deliveryconddesc'),
+  (2605002, 'DataField', 'FooterText'), (2605003, 'DataField', 'ProductNumber'), (2605004, 'DataField', 'cf_dutyratenumbertargetcountry'),
+  (2605005, 'DataField', 'prices')) v(a, b, c) WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportFieldProperties WHERE FieldID = 2605001);
+INSERT INTO tdSmartReportDocuments (SmartReportID, LanguageID, DivisionNr, AddFooterText, OrderCarrierText)
+  SELECT 2605001, 'D', 1, 'Zahlbar ohne Abzug 2605', '$1 $2 Übertrag' WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportDocuments WHERE SmartReportID = 2605001);
+INSERT INTO tdPrintForms (FormID, FormDesc, PageSize, Margins, Params) VALUES (2605001, 'Auftrag 2605', 'A4;21;29,7', '2;1,5;1;1;cm', '')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdPrintFormMembers (MemberID, MemberTypeID, MemberDesc) VALUES (260500101, 4, 'Kopf 2605'), (260500102, 99, 'Positionen 2605') ON CONFLICT DO NOTHING;
+INSERT INTO tdPrintFormsSettings (FormID, MemberID, Sequence)
+  SELECT 2605001, m, s FROM (VALUES (260500101, 1), (260500102, 2)) v(m, s) WHERE NOT EXISTS (SELECT 1 FROM tdPrintFormsSettings WHERE FormID = 2605001);
+INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, ActionID, ActionText, Params)
+  SELECT * FROM (VALUES (260500101, 1, 1, 101, 'Auftrag $ORDERNUMBER$ $DELIVERYCONDITIONTRANSLATED$', 'ColWidth:100;RowHeight:1;'),
+    (260500102, 1, 1, 0, 'Bezeichnung', 'ColWidth:100;RowHeight:0,5;'),
+    (260500102, 2, 1, 101, '$NAME1$ Zoll $DUTYRATENUMBERTARGETCOUNTRY$', 'ColWidth:100;RowHeight:0,5;')) v(a, b, c, d, e, f)
+  WHERE NOT EXISTS (SELECT 1 FROM tdPrintFormsMemberContent WHERE MemberID IN (260500101, 260500102));
 
 -- ---------------------------------------------------------------------------------------------
 -- 141 BusinessTasks.Sales.CollInvoices: collective-invoice batches (their source orders, the
@@ -4939,6 +4991,36 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   WHERE NOT EXISTS (SELECT 1 FROM tsSysEvents WHERE ActionCommand = 'dorrador.FrontendSystem.AspReportCustomFields');
 CREATE TABLE IF NOT EXISTS tdCountryPostals (CountryID varchar(10), DivisionNr integer NOT NULL DEFAULT 0, CountryPostal varchar(20));
 ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryPostal varchar(20);
+-- The delivery condition's description (cf_deliveryconddesc, 066's DELIVERYCONDITIONTRANSLATED)
+-- and the duty rate numbers per product or variant and target country or country group
+-- (cf_dutyratenumber*, 066's DUTYRATENUMBER*), the source country being the country of the
+-- position's warehouse address. Issue 26's order 2605001 of condition LK2605 goes from warehouse
+-- 2605001 (country C265A, group G265) to C265B: P-2605001 has a number for C265B, P-2605002 only
+-- its own; order 2605002 goes to C265C of the same group and prints none.
+CREATE TABLE IF NOT EXISTS tdDeliveryConditions (DeliveryCondName varchar(50) PRIMARY KEY, DeliveryCondDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdDutyRateNumbers (ProductID integer NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0, CountryID varchar(10),
+  CountryGroupName varchar(50), DutyRateNumber varchar(50));
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS DeliveryCondition varchar(50), ADD COLUMN IF NOT EXISTS SACountry varchar(10),
+  ADD COLUMN IF NOT EXISTS SAName1 varchar(255);
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS WarehouseID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdWarehouses ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS DutyRateNumber varchar(50);
+INSERT INTO tdDeliveryConditions (DeliveryCondName, DeliveryCondDesc) VALUES ('LK2605', 'frei Haus 2605') ON CONFLICT DO NOTHING;
+INSERT INTO tdCountries (CountryID, CountryGroup) VALUES ('C265A', 'G265'), ('C265B', NULL), ('C265C', 'G265') ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, Name1, Country) VALUES (2605001, 'Lager 2605', 'C265A') ON CONFLICT DO NOTHING;
+INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID, AddressID) VALUES (2605001, 'Lager 2605', 0, 2605001) ON CONFLICT DO NOTHING;
+INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, DutyRateNumber) VALUES (2605001, 'P-2605001', 'Rechner', 'Stk', '8471 00 00'),
+  (2605002, 'P-2605002', 'Leuchte', 'Stk', '9405 10 00') ON CONFLICT DO NOTHING;
+INSERT INTO tdDutyRateNumbers (ProductID, VariantID, CountryID, DutyRateNumber) SELECT 2605001, 0, 'C265B', '8471 30 00'
+  WHERE NOT EXISTS (SELECT 1 FROM tdDutyRateNumbers WHERE ProductID = 2605001);
+INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange) VALUES (2605, 'Auftrag 2605', 'A5', 'SalesOrder') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, Name1, Country, DeliveryCondition, OrderDate, CurrUnit, Language, DivisionNr, OrderState)
+  VALUES (2605001, 'A5-2605001', 2605, 9470, 'Druckerei Beispiel', 'C265B', 'LK2605', '2026-05-04', 'EUR', 'D', 1, 1),
+  (2605002, 'A5-2605002', 2605, 9470, 'Druckerei Beispiel', 'C265C', '', '2026-05-04', 'EUR', 'D', 1, 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, ProductID, Quantity, PosIndex, PosType, ProductNumber, Name1, Unit, Price, PriceS, Turnover, TaxKey, WarehouseID)
+  VALUES (260500101, 2605001, 2605001, 2, 1, 1, 'P-2605001', 'Rechner', 'Stk', 10, 20, 20, 1, 2605001),
+  (260500102, 2605001, 2605002, 1, 2, 1, 'P-2605002', 'Leuchte', 'Stk', 30, 30, 30, 1, 2605001),
+  (260500201, 2605002, 2605001, 1, 1, 1, 'P-2605001', 'Rechner', 'Stk', 10, 10, 10, 1, 2605001) ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 065 FrontendApp.ASPManufacturing: what the bill-of-materials tree reads of a component and its
