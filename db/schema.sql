@@ -4902,6 +4902,10 @@ INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, ActionID, ActionText,
     (260500102, 1, 1, 0, 'Bezeichnung', 'ColWidth:100;RowHeight:0,5;'),
     (260500102, 2, 1, 101, '$NAME1$ Zoll $DUTYRATENUMBERTARGETCOUNTRY$', 'ColWidth:100;RowHeight:0,5;')) v(a, b, c, d, e, f)
   WHERE NOT EXISTS (SELECT 1 FROM tdPrintFormsMemberContent WHERE MemberID IN (260500101, 260500102));
+INSERT INTO tdPrintFormPrinters (FormID, UserName, UserGroups, PrinterPath) SELECT 2605001, '*', '', '\\srv\formular2605'
+  WHERE NOT EXISTS (SELECT 1 FROM tdPrintFormPrinters WHERE FormID = 2605001);
+INSERT INTO tdSmartReportPrinterPaths (ReportID, PrinterPath) SELECT 2605001, '\\srv\bericht2605'
+  WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportPrinterPaths WHERE ReportID = 2605001);
 
 -- ---------------------------------------------------------------------------------------------
 -- 141 BusinessTasks.Sales.CollInvoices: collective-invoice batches (their source orders, the
@@ -5015,8 +5019,8 @@ INSERT INTO tdDutyRateNumbers (ProductID, VariantID, CountryID, DutyRateNumber) 
   WHERE NOT EXISTS (SELECT 1 FROM tdDutyRateNumbers WHERE ProductID = 2605001);
 INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange) VALUES (2605, 'Auftrag 2605', 'A5', 'SalesOrder') ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, Name1, Country, DeliveryCondition, OrderDate, CurrUnit, Language, DivisionNr, OrderState)
-  VALUES (2605001, 'A5-2605001', 2605, 9470, 'Druckerei Beispiel', 'C265B', 'LK2605', '2026-05-04', 'EUR', 'D', 1, 1),
-  (2605002, 'A5-2605002', 2605, 9470, 'Druckerei Beispiel', 'C265C', '', '2026-05-04', 'EUR', 'D', 1, 1) ON CONFLICT DO NOTHING;
+  VALUES (2605001, '2605001', 2605, 9470, 'Druckerei Beispiel', 'C265B', 'LK2605', '2026-05-04', 'EUR', 'D', 1, 1),
+  (2605002, '2605002', 2605, 9470, 'Druckerei Beispiel', 'C265C', '', '2026-05-04', 'EUR', 'D', 1, 1) ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, ProductID, Quantity, PosIndex, PosType, ProductNumber, Name1, Unit, Price, PriceS, Turnover, TaxKey, WarehouseID)
   VALUES (260500101, 2605001, 2605001, 2, 1, 1, 'P-2605001', 'Rechner', 'Stk', 10, 20, 20, 1, 2605001),
   (260500102, 2605001, 2605002, 1, 2, 1, 'P-2605002', 'Leuchte', 'Stk', 30, 30, 30, 1, 2605001),
@@ -5912,6 +5916,9 @@ INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, Customer
   (2600061, '2600061', 2601, 12211, 'K-12211', 'Fachhandel', 1, 'EUR') ON CONFLICT DO NOTHING;
 INSERT INTO tdPrintVariantsConfig (JobID, EntityName, OrderTypeID, PrintType, FormID, CustomerGroup) VALUES
   (2600071, 'SalesOrders', 2601, 'Direct', 6601, 'Fachhandel'), (2600072, 'SalesOrders', 2601, 'Direct', 2600081, 'Industrie') ON CONFLICT DO NOTHING;
+-- Order type 2605 (066's section) server-prints with form 2605001 and SmartReport 2605001.
+INSERT INTO tdPrintVariantsConfig (JobID, EntityName, OrderTypeID, PrintType, FormID, SmartReportID) VALUES
+  (2605001, 'SalesOrders', 2605, 'Server', 2605001, 0), (2605002, 'SalesOrders', 2605, 'Server', 0, 2605001) ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- Issue 26: the reporting page rows of the reports nothing named yet: 041's HRM lists, 045's

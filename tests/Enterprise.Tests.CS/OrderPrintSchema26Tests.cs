@@ -35,4 +35,53 @@ public class OrderPrintSchema26Tests
         Assert.DoesNotContain("8471", sHtml);
         Assert.DoesNotContain("frei Haus", sHtml);
     }
+
+    // 066's print form codes: DELIVERYCONDITIONTRANSLATED in the header, DUTYRATENUMBERTARGETCOUNTRY
+    // per position (the product's number for the target country, else its own; none in the same group).
+    [Fact]
+    public void PrintFormPrintsDeliveryConditionAndDutyRates()
+    {
+        var oClientInfo = goSession();
+        string sHtml = dorrador.FrontendApp.Print.DataFunctions.gfsGetOrderHTML(oClientInfo, 2605001, 2605001, "Sales", false, 100, 0, 0, 0, 0).sString;
+        Assert.Contains("frei Haus 2605", sHtml);
+        Assert.Contains("Rechner Zoll 8471 30 00", sHtml);
+        Assert.Contains("Leuchte Zoll 9405 10 00", sHtml);
+
+        sHtml = dorrador.FrontendApp.Print.DataFunctions.gfsGetOrderHTML(oClientInfo, 2605002, 2605001, "Sales", false, 100, 0, 0, 0, 0).sString;
+        Assert.Contains("Rechner Zoll", sHtml);
+        Assert.DoesNotContain("8471", sHtml);
+    }
+
+    // The server print of an order (as 146's POS starts it) with ServerPrintPath "web": each form
+    // and SmartReport that order type 2605 server-prints with waits in tsServerPrintWeb, with its
+    // info file, for the printer of the form (tdPrintFormPrinters) or report (tdSmartReportPrinterPaths);
+    // MakeOrderDocuments keeps the form's print in the order archive. An order type that has no
+    // server print forms prints nothing.
+    [Fact]
+    public void ServerPrintQueuesFormAndReportForTheirPrintersAndArchivesTheForm()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tsServerPrintWeb", "PrinterPath LIKE '%2605'");
+        DataMethods2.glDBDelete(oClientInfo, "tdOrderArchiveDocuments", "OrderID=2605001");
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "ServerPrintPath", "web");
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "ServerPrintPDF", 0);
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "MakeOrderDocuments", -1);
+        try
+        {
+            Assert.False(dorrador.FrontendApp.Print.ToolFunctions.gbCreateServerPrint(oClientInfo, 2600061, dorrador.FrontendApp.Print.ToolFunctions.wfEnumOrderType.Sales));
+            Assert.True(dorrador.FrontendApp.Print.ToolFunctions.gbCreateServerPrint(oClientInfo, 2605001, dorrador.FrontendApp.Print.ToolFunctions.wfEnumOrderType.Sales));
+
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tsServerPrintWeb", "PrinterPath='\\\\srv\\formular2605' AND FileName LIKE 'ServerPrint%.htm' AND UserName='ADM'"));
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tsServerPrintWeb", "PrinterPath='\\\\srv\\formular2605' AND FileName LIKE '%.xml'"));
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tsServerPrintWeb", "PrinterPath='\\\\srv\\bericht2605' AND FileName LIKE 'SmartReportPrint_2605001_%.htm'"));
+            int lDocumentID = DataMethods.glGetDBValue(oClientInfo, "DocumentID", "tdOrderArchiveDocuments", "OrderID=2605001 AND OrderType=1 AND FormID=2605001");
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdDocuments", "DocumentID=" + lDocumentID));
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdOrderArchiveDocuments", "OrderID=2605001 AND SmartReportID=2605001"));
+        }
+        finally
+        {
+            GeneralProperties.gbSetGeneralProperty(oClientInfo, "ServerPrintPath", "");
+            GeneralProperties.gbSetGeneralProperty(oClientInfo, "MakeOrderDocuments", 0);
+        }
+    }
 }
