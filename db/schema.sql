@@ -4902,6 +4902,20 @@ INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, ActionID, ActionText,
     (260500102, 1, 1, 0, 'Bezeichnung', 'ColWidth:100;RowHeight:0,5;'),
     (260500102, 2, 1, 101, '$NAME1$ Zoll $DUTYRATENUMBERTARGETCOUNTRY$', 'ColWidth:100;RowHeight:0,5;')) v(a, b, c, d, e, f)
   WHERE NOT EXISTS (SELECT 1 FROM tdPrintFormsMemberContent WHERE MemberID IN (260500101, 260500102));
+-- Form 2605002 prints the position texts in font Schmal2605, whose lines are five times the default
+-- height; form 2605003 in a font of no row (the default sizes).
+INSERT INTO tdPrintFormFonts (FontName, CharWidthFactor, CharHeightFactor) VALUES ('Schmal2605', 0.024, 0.2) ON CONFLICT DO NOTHING;
+INSERT INTO tdPrintForms (FormID, FormDesc, PageSize, Margins, Params) VALUES (2605002, 'Auftrag 2605 schmal', 'A4;21;29,7', '2;1,5;1;1;cm',
+  'FontFamily:Schmal2605;DefaultFontHeight:9;AutoPB:-1;PBFactor:1') ON CONFLICT DO NOTHING;
+INSERT INTO tdPrintForms (FormID, FormDesc, PageSize, Margins, Params) VALUES (2605003, 'Auftrag 2605 ohne Schrift', 'A4;21;29,7', '2;1,5;1;1;cm',
+  'FontFamily:Breit2605;DefaultFontHeight:9;AutoPB:-1;PBFactor:1') ON CONFLICT DO NOTHING;
+INSERT INTO tdPrintFormMembers (MemberID, MemberTypeID, MemberDesc) VALUES (260500201, 99, 'Positionstexte 2605') ON CONFLICT DO NOTHING;
+INSERT INTO tdPrintFormsSettings (FormID, MemberID, Sequence)
+  SELECT f, m, s FROM (VALUES (260500101, 1), (260500201, 2)) v(m, s), (VALUES (2605002), (2605003)) w(f)
+  WHERE NOT EXISTS (SELECT 1 FROM tdPrintFormsSettings WHERE FormID = 2605002);
+INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, ActionID, ActionText, Params)
+  SELECT * FROM (VALUES (260500201, 1, 1, 0, 'Text', 'ColWidth:100;RowHeight:0,5;'), (260500201, 2, 1, 101, '$POSTEXTPB$', 'ColWidth:100;RowHeight:0,5;')) v(a, b, c, d, e, f)
+  WHERE NOT EXISTS (SELECT 1 FROM tdPrintFormsMemberContent WHERE MemberID = 260500201);
 INSERT INTO tdPrintFormPrinters (FormID, UserName, UserGroups, PrinterPath) SELECT 2605001, '*', '', '\\srv\formular2605'
   WHERE NOT EXISTS (SELECT 1 FROM tdPrintFormPrinters WHERE FormID = 2605001);
 INSERT INTO tdSmartReportPrinterPaths (ReportID, PrinterPath) SELECT 2605001, '\\srv\bericht2605'
@@ -5025,6 +5039,8 @@ INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, ProductID, Quantity, PosIndex,
   VALUES (260500101, 2605001, 2605001, 2, 1, 1, 'P-2605001', 'Rechner', 'Stk', 10, 20, 20, 1, 2605001),
   (260500102, 2605001, 2605002, 1, 2, 1, 'P-2605002', 'Leuchte', 'Stk', 30, 30, 30, 1, 2605001),
   (260500201, 2605002, 2605001, 1, 1, 1, 'P-2605001', 'Rechner', 'Stk', 10, 10, 10, 1, 2605001) ON CONFLICT DO NOTHING;
+-- Its position text of 30 lines (066's form 2605002 in section 066).
+UPDATE tdSalesOrderPos SET PosText = (SELECT string_agg('Textzeile ' || i, '<br>') FROM generate_series(1, 30) i) WHERE OrderPosID = 260500201;
 
 -- ---------------------------------------------------------------------------------------------
 -- 065 FrontendApp.ASPManufacturing: what the bill-of-materials tree reads of a component and its

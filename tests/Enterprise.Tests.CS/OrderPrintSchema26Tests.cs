@@ -84,4 +84,21 @@ public class OrderPrintSchema26Tests
             GeneralProperties.gbSetGeneralProperty(oClientInfo, "MakeOrderDocuments", 0);
         }
     }
+
+    // A print form's font (tdPrintFormFonts) sets the line height by which 066 breaks a long
+    // position text over pages: 30 lines in font Schmal2605 (five times the default) take several
+    // pages, in a font without a row they fit on one.
+    [Fact]
+    public void FormFontsLineHeightBreaksALongPositionTextOverPages()
+    {
+        var oClientInfo = goSession();
+        string sHtml = dorrador.FrontendApp.Print.DataFunctions.gfsGetOrderHTML(oClientInfo, 2605002, 2605002, "Sales", false, 100, 0, 0, 0, 0).sString;
+        Assert.Equal(30, System.Text.RegularExpressions.Regex.Matches(sHtml, "Textzeile \\d+").Count);
+        Assert.Contains("Textzeile 30", sHtml);
+        Assert.True(System.Text.RegularExpressions.Regex.Matches(sHtml, "page-break-after", System.Text.RegularExpressions.RegexOptions.IgnoreCase).Count >= 1);
+
+        sHtml = dorrador.FrontendApp.Print.DataFunctions.gfsGetOrderHTML(oClientInfo, 2605002, 2605003, "Sales", false, 100, 0, 0, 0, 0).sString;
+        Assert.Contains("Textzeile 30", sHtml);
+        Assert.DoesNotContain("page-break-after", sHtml.ToLower());
+    }
 }
