@@ -101,4 +101,29 @@ public class OrderPrintSchema26Tests
         Assert.Contains("Textzeile 30", sHtml);
         Assert.DoesNotContain("page-break-after", sHtml.ToLower());
     }
+
+    // The PDF of an order printed through SmartReport 2605001 (066 goGetOrderPDF) appends the PDF
+    // document that the report's row for the order's language and division names; with no row
+    // for the language it is the report's page alone.
+    [Fact]
+    public void SmartReportOrderPdfAppendsTheDocumentOfItsLanguageRow()
+    {
+        var oClientInfo = goSession();
+        int lDocID = dorrador.FrontendApp.Print.ToolFunctions.glString2Document(oClientInfo, "<p>Anhang 2605</p>", true, "Anhang 2605", "Anhang2605.pdf", bAsPDF: true);
+        DataMethods2.glDBUpdate(oClientInfo, "tdSmartReportDocuments", "PDFAppendDoc=" + lDocID, "SmartReportID=2605001");
+        try
+        {
+            var oPDF = dorrador.FrontendApp.Print.ToolFunctions.goGetOrderPDF(oClientInfo, true, 2605001, 0, 2605001);
+            Assert.True(oPDF != null, oClientInfo.oErrors.sErrText());
+            Assert.Equal(2, mlPageCount(oPDF.oPDFStream()));
+
+            DataMethods2.glDBUpdate(oClientInfo, "tdSmartReportDocuments", "LanguageID='E'", "SmartReportID=2605001");
+            oPDF = dorrador.FrontendApp.Print.ToolFunctions.goGetOrderPDF(oClientInfo, true, 2605001, 0, 2605001);
+            Assert.Equal(1, mlPageCount(oPDF.oPDFStream()));
+        }
+        finally { DataMethods2.glDBUpdate(oClientInfo, "tdSmartReportDocuments", "PDFAppendDoc=0, LanguageID='D'", "SmartReportID=2605001"); }
+    }
+
+    static int mlPageCount(byte[] abPDF) =>
+        System.Text.RegularExpressions.Regex.Matches(System.Text.Encoding.ASCII.GetString(abPDF), "/Type\\s*/Page(?![a-zA-Z])").Count;
 }
