@@ -4856,7 +4856,8 @@ INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, ActionID, ActionText,
 -- forms) and of a SmartReport (per user, group or none, report -1 for all); in server print
 -- mode "web" (ServerPrintPath) the prints wait as documents in tsServerPrintWeb for the
 -- transfer client; with MakeOrderDocuments each print is kept in the order archive
--- (tdOrderArchiveDocuments); a form font's character size factors (tdPrintFormFonts).
+-- (tdOrderArchiveDocuments); a form font's character size factors (tdPrintFormFonts, also the
+-- fonts that 071's and 077's font choices offer).
 -- Issue 26's report 2605001 prints sales orders of order type 2605 (069's section): the header
 -- with the order's delivery condition and footer text, a row per position with its duty rate
 -- number; order type 2605 server-prints with form 2605001 and report 2605001.
@@ -4873,7 +4874,7 @@ CREATE TABLE IF NOT EXISTS tsServerPrintWeb (FileID integer PRIMARY KEY, FileNam
   Submitted smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdOrderArchiveDocuments (PosID integer PRIMARY KEY, OrderID integer, OrderType integer, FormID integer NOT NULL DEFAULT 0,
   SmartReportID integer NOT NULL DEFAULT 0, DocumentID integer);
-CREATE TABLE IF NOT EXISTS tdPrintFormFonts (FontName varchar(100) PRIMARY KEY, CharWidthFactor numeric(10,5), CharHeightFactor numeric(10,5));
+CREATE TABLE IF NOT EXISTS tdPrintFormFonts (FontName varchar(100) PRIMARY KEY, FontDesc varchar(255), CharWidthFactor numeric(10,5), CharHeightFactor numeric(10,5));
 INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, ReportName) VALUES (2605001, 'Auftrag 2605', 210, 297, 'Order2605')
   ON CONFLICT DO NOTHING;
 INSERT INTO tdSmartReportPageSettings (ReportID, BorderRight, BorderLeft, BorderTop, BorderBottom, FontFamily, FontSize)
@@ -4904,7 +4905,7 @@ INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, ActionID, ActionText,
   WHERE NOT EXISTS (SELECT 1 FROM tdPrintFormsMemberContent WHERE MemberID IN (260500101, 260500102));
 -- Form 2605002 prints the position texts in font Schmal2605, whose lines are five times the default
 -- height; form 2605003 in a font of no row (the default sizes).
-INSERT INTO tdPrintFormFonts (FontName, CharWidthFactor, CharHeightFactor) VALUES ('Schmal2605', 0.024, 0.2) ON CONFLICT DO NOTHING;
+INSERT INTO tdPrintFormFonts (FontName, FontDesc, CharWidthFactor, CharHeightFactor) VALUES ('Schmal2605', 'Schmal 2605', 0.024, 0.2) ON CONFLICT DO NOTHING;
 INSERT INTO tdPrintForms (FormID, FormDesc, PageSize, Margins, Params) VALUES (2605002, 'Auftrag 2605 schmal', 'A4;21;29,7', '2;1,5;1;1;cm',
   'FontFamily:Schmal2605;DefaultFontHeight:9;AutoPB:-1;PBFactor:1') ON CONFLICT DO NOTHING;
 INSERT INTO tdPrintForms (FormID, FormDesc, PageSize, Margins, Params) VALUES (2605003, 'Auftrag 2605 ohne Schrift', 'A4;21;29,7', '2;1,5;1;1;cm',
