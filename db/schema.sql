@@ -4972,9 +4972,6 @@ INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, ActionID, ActionText,
 -- Issue 26's report 2605001 prints sales orders of order type 2605 (069's section): the header
 -- with the order's delivery condition and footer text, a row per position with its duty rate
 -- number; order type 2605 server-prints with form 2605001 and report 2605001.
-CREATE TABLE IF NOT EXISTS tdSmartReportDocuments (SmartReportID integer, LanguageID varchar(10), DivisionNr integer NOT NULL DEFAULT 0,
-  AddFooterText text, AddFooterTextPre text, ResolveCombinations smallint NOT NULL DEFAULT 0, OrderCarrierText varchar(255),
-  PDFBackGroundDoc integer NOT NULL DEFAULT 0, PDFAppendDoc integer NOT NULL DEFAULT 0, PDFBackGroundDocFirstPage integer NOT NULL DEFAULT 0);
 -- The order's header and footer texts, which 071 hands the report as columns of the order.
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS HeaderText text, ADD COLUMN IF NOT EXISTS FooterText text;
 CREATE TABLE IF NOT EXISTS tdPrintFormPrinters (FormID integer NOT NULL DEFAULT 0, UserName varchar(50) NOT NULL DEFAULT '',
@@ -5127,7 +5124,6 @@ ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryPostal varchar(20);
 -- position's warehouse address. Issue 26's order 2605001 of condition LK2605 goes from warehouse
 -- 2605001 (country C265A, group G265) to C265B: P-2605001 has a number for C265B, P-2605002 only
 -- its own; order 2605002 goes to C265C of the same group and prints none.
-CREATE TABLE IF NOT EXISTS tdDeliveryConditions (DeliveryCondName varchar(50) PRIMARY KEY, DeliveryCondDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdDutyRateNumbers (ProductID integer NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0, CountryID varchar(10),
   CountryGroupName varchar(50), DutyRateNumber varchar(50));
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS DeliveryCondition varchar(50), ADD COLUMN IF NOT EXISTS SACountry varchar(10),
