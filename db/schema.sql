@@ -5109,7 +5109,7 @@ ON CONFLICT DO NOTHING;
 -- 820) that creates the PayPal payment of the visitor's cart. Cart positions that are no coupon
 -- have no CouponNumberID (the wall sends the positions "CouponNumberID IS NULL").
 -- ---------------------------------------------------------------------------------------------
-ALTER TABLE tdWPShoppingCartPos ALTER COLUMN CouponNumberID DROP NOT NULL;
+ALTER TABLE tdWPShoppingCartPos ALTER COLUMN CouponNumberID DROP NOT NULL, ALTER COLUMN CouponNumberID DROP DEFAULT;
 INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
   (821, 'PPPlusWall', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus.PPPlusWall'),
   (822, 'PPPlusCheckout', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus.PPPlusCheckout'),

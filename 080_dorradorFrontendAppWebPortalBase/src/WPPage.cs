@@ -127,6 +127,36 @@ namespace dorrador.FrontendApp.WebPortal.Base
             return "<script type=\"text/javascript\" src=\"" + sInclude + "\"></script>";
         }
 
+        /// <summary>
+        /// The visit log that the portal's reports (139) and lists (006: last viewed products) read
+        /// and anonymous ratings are keyed by: the session's row of tdWPLog (made on its first page),
+        /// and a click row in tdWPLogPos for each page, with the product shown on a page whose
+        /// LogValueID is 3.
+        /// </summary>
+        void mLogVisit(PortalInfo oInfo)
+        {
+            ClientInfo oClientInfo = oInfo.oClientInfo;
+            oInfo.lLogID = ClientValues.glGetClientValue(oClientInfo, "WebPortal_LogID", 0);
+            var oParams = new QueryParams("LogID", oInfo.lLogID);
+            if (oInfo.lLogID == 0)
+            {
+                oInfo.lLogID = RecordID.glGetNextRecordID(oClientInfo, "tdWPLog");
+                oParams = new QueryParams("LogID", oInfo.lLogID);
+                oParams.AddParamInt("AddressID", oInfo.oLogInInfo.lAddressID);
+                oParams.AddParamString("RemoteIP", Request.UserHostAddress ?? "");
+                oParams.AddParamString("UserAgent", Request.UserAgent ?? "");
+                oParams.AddParamString("Referer", Request.UrlReferrer == null ? "" : Request.UrlReferrer.ToString());
+                oParams.AddParamString("RefererShort", Request.UrlReferrer == null ? "" : Request.UrlReferrer.Host);
+                DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWPLog (LogID,AddressID,FirstHit,RemoteIP,UserAgent,Referer,RefererShort) " +
+                    "VALUES (@LogID,@AddressID,GETDATE(),@RemoteIP,@UserAgent,@Referer,@RefererShort)", oParams);
+                ClientValues.gbSetClientValue(oClientInfo, "WebPortal_LogID", oInfo.lLogID);
+            }
+            bool bProduct = DataMethods.glGetDBValuePQ(oClientInfo, "LogValueID", "tdWPPages", "PageID=@PageID", new QueryParams("PageID", lCurrentPageID)) == 3;
+            oParams.AddParamInt("PageID", lCurrentPageID);
+            oParams.AddParamInt("LogValue", bProduct ? Toolfunctions.glGetWebPortalParam(oInfo, "ProductID") : 0);
+            DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWPLogPos (LogID,PageID,LogValue,ClickDate) VALUES (@LogID,@PageID,@LogValue,GETDATE())", oParams);
+        }
+
         protected override void OnLoad(EventArgs e)
         {
             string sClientID = Request.QueryString["ClientID"] ?? Request.Form["ClientID"];
@@ -146,6 +176,7 @@ namespace dorrador.FrontendApp.WebPortal.Base
                 Response.StatusCode = 404;
                 return;
             }
+            mLogVisit(oInfo);
             int lCmdElementID = DataTypeFunctions.glCInt(Request.Form["txtWebPortalCmd"] ?? Request.QueryString["txtWebPortalCmd"]);
             if (lCmdElementID != 0)
             {

@@ -25,7 +25,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
         {
             if (!ShoppingCartFunctions.gbRecalcShoppingCart(oPortalInfo, mlShoppingCartID)) return false;
             oMember.set_Prop("tmpPosSum", DataMethods.gcGetDBValuePQ(oPortalInfo.oClientInfo, "SUM(PriceS)", "tdWPShoppingCartPos",
-                "ShoppingCartID=@ShoppingCartID AND CouponNumberID=0", new QueryParams("ShoppingCartID", mlShoppingCartID)));
+                "ShoppingCartID=@ShoppingCartID AND ISNULL(CouponNumberID,0)=0", new QueryParams("ShoppingCartID", mlShoppingCartID)));
             return true;
         }
 

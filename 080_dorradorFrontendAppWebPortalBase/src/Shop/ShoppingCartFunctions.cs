@@ -111,9 +111,37 @@ namespace dorrador.FrontendApp.WebPortal.Shop
         /// </summary>
         public static bool gbRecalcShoppingCart(PortalInfo oPortalInfo, int lShoppingCartID)
         {
+            mPriceCoupons(oPortalInfo, lShoppingCartID);
             string sTax = gbNetPrices(oPortalInfo) ? "ROUND(Price*Quantity*TaxRate/100,2)" : "ROUND(Price*Quantity*TaxRate/(100+TaxRate),2)";
             return DataMethods2.glDBExecutePQ(oPortalInfo.oClientInfo, "UPDATE tdWPShoppingCartPos SET PriceS=Price*Quantity, TaxAmount=" + sTax +
                 " WHERE ShoppingCartID=@ShoppingCartID", new QueryParams("ShoppingCartID", lShoppingCartID)) >= 0;
+        }
+
+        /// <summary>
+        /// A redeemed coupon's position (CouponNumberID) is a deduction of the coupon's value from
+        /// what the goods and the coupons before it leave: the shop's coupon price (006
+        /// Coupons.gcGetCouponPrice, a part built on this one, so named at run time).
+        /// </summary>
+        static void mPriceCoupons(PortalInfo oPortalInfo, int lShoppingCartID)
+        {
+            var oParams = new QueryParams("ShoppingCartID", lShoppingCartID);
+            FastRecordset frs = DataMethods.gfrsGetFastRecordsetPQ(oPortalInfo.oClientInfo, "PosID,CouponNumberID", "tdWPShoppingCartPos",
+                "ShoppingCartID=@ShoppingCartID AND CouponNumberID>0", oParams, "", "PosID");
+            if (frs == null || frs.EOF) return;
+            var oCart = new ShoppingCart();
+            oCart.bLoad(oPortalInfo, lShoppingCartID);
+            object[] aoArgs = { oPortalInfo, 0, DataMethods.gcGetDBValuePQ(oPortalInfo.oClientInfo, "SUM(Price*Quantity)", "tdWPShoppingCartPos",
+                "ShoppingCartID=@ShoppingCartID AND ISNULL(CouponNumberID,0)=0", oParams), gbNetPrices(oPortalInfo), oCart.glGetMainTaxKey(oPortalInfo), gsGetCurrUnit(oPortalInfo) };
+            System.Reflection.MethodInfo oPrice = System.Type.GetType("dorrador.FrontendApp.WebPortal.Shop.Coupons, dorrador.FrontendApp.WebPortal.Shop", true).GetMethod("gcGetCouponPrice");
+            for (; !frs.EOF; frs.MoveNext())
+            {
+                aoArgs[1] = frs[1].lValue;
+                decimal cPrice = (decimal)oPrice.Invoke(null, aoArgs);
+                aoArgs[2] = (decimal)aoArgs[2] - cPrice;
+                var oPos = new QueryParams("PosID", frs[0].lValue);
+                oPos.AddParam("Price", -cPrice);
+                DataMethods2.glDBExecutePQ(oPortalInfo.oClientInfo, "UPDATE tdWPShoppingCartPos SET Price=@Price WHERE PosID=@PosID", oPos);
+            }
         }
     }
 }
