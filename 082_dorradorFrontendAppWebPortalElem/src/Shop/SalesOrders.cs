@@ -14,7 +14,7 @@ namespace dorrador.FrontendApp.WebPortal.Shop
     {
         /// <summary>
         /// Makes and saves a sales order (order type 2) of the cart's customer (else the shop's
-        /// template customer) with the cart's products and delivery address, and leaves the cart
+        /// template customer) with the cart's products (a redeemed coupon at its deduction) and delivery address, and leaves the cart
         /// in type lCartType. Returns the order's ID, 0 on failure. A temporary order (bTemporary),
         /// which the caller deletes again, is made the same way.
         /// </summary>
@@ -30,13 +30,19 @@ namespace dorrador.FrontendApp.WebPortal.Shop
 
             SalesOrder oOrder = SalesOrderMethods2.goCreateSalesOrder(oClientInfo, 2, "", lCustomerID);
             if (oOrder == null) return 0;
-            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "ProductID,Quantity", "tdWPShoppingCartPos", "ShoppingCartID=@ShoppingCartID AND ProductID<>0", oParams, "", "PosID");
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "ProductID,Quantity,CouponNumberID,Price", "tdWPShoppingCartPos", "ShoppingCartID=@ShoppingCartID AND ProductID<>0", oParams, "", "PosID");
             for (; !rs.EOF; rs.MoveNext())
             {
                 var oPos = new SalesOrderPos();
                 oPos.gbNew(oClientInfo, BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct);
                 if (!SalesOrderPosMethods.gbSetProduct(oClientInfo, oOrder, oPos, rs["ProductID"].lValue, true)) return 0;
                 oPos.oMember.set_Prop("Quantity", rs["Quantity"].cValue);
+                // A redeemed coupon keeps its deduction from the cart and its number, by which the order's save books the redemption (045).
+                if (rs["CouponNumberID"].lValue > 0)
+                {
+                    oPos.oMember.set_Prop("Price", rs["Price"].cValue);
+                    oPos.oMember.set_Prop("CouponNumberID", rs["CouponNumberID"].lValue);
+                }
                 oOrder.Positions.bAdd(oPos, -1);
             }
             if (lDeliveryAddressID != 0 && !SalesOrderMethods.gbSetDeliveryAddressID(oClientInfo, oOrder, lDeliveryAddressID)) return 0;
@@ -63,7 +69,12 @@ namespace dorrador.FrontendApp.WebPortal.Shop
         public static bool gbCreateSalesOrderArchiveDocumentAsync(ClientInfo oClientInfo, int lShopID, int lOrderID, int lPrintFormID, int lSmartReportID)
         {
             oClientInfo = ClientLogin.goGetClientInfoCopy(oClientInfo);
-            var oThread = new Thread(() => ToolFunctions.glCreateOrderDocument(oClientInfo, lOrderID, lPrintFormID, ToolFunctions.wfEnumOrderType.Sales, true, "", "", "", true, "", lSmartReportID));
+            // A failing print (e.g. no print form to be had) is logged: on its own thread it would end the web host.
+            var oThread = new Thread(() =>
+            {
+                try { ToolFunctions.glCreateOrderDocument(oClientInfo, lOrderID, lPrintFormID, ToolFunctions.wfEnumOrderType.Sales, true, "", "", "", true, "", lSmartReportID); }
+                catch (System.Exception ex) { oClientInfo.LogSysEvent("Archivbeleg des Auftrags " + lOrderID + ": " + ex.Message, dorrador.Sys.Tools.wfEnumEventLogEntryTypes.Error); }
+            });
             oThread.IsBackground = true;
             oThread.Start();
             return true;
