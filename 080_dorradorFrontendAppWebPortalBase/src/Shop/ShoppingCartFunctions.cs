@@ -23,14 +23,13 @@ namespace dorrador.FrontendApp.WebPortal.Shop
             return "Shop_CurrentShoppingCart_" + lCartType.ToString();
         }
 
-        /// <summary>The current cart of the type; 0 when there is none, its row is gone or it has become another type (an ordered cart is 4).</summary>
+        /// <summary>The current cart of the type; 0 when there is none or its row is gone.</summary>
         public static int glGetCurrentShoppingCart(PortalInfo oPortalInfo, int lCartType = 1)
         {
             int lCartID = Toolfunctions.glGetWebPortalParam(oPortalInfo, msParam(lCartType));
             if (lCartID == 0) return 0;
-            var oParams = new QueryParams("ShoppingCartID", lCartID);
-            oParams.AddParamInt("CartType", lCartType);
-            return DataMethods.gbDBExistsPQ(oPortalInfo.oClientInfo, "ShoppingCartID", "tdWPShoppingCarts", "ShoppingCartID=@ShoppingCartID AND CartType=@CartType", oParams) ? lCartID : 0;
+            return DataMethods.gbDBExistsPQ(oPortalInfo.oClientInfo, "ShoppingCartID", "tdWPShoppingCarts", "ShoppingCartID=@ShoppingCartID",
+                new QueryParams("ShoppingCartID", lCartID)) ? lCartID : 0;
         }
 
         public static bool gbSetCurrentShoppingCart(PortalInfo oPortalInfo, int lShoppingCartID, int lCartType = 1)

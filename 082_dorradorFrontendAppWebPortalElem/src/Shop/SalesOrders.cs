@@ -56,13 +56,14 @@ namespace dorrador.FrontendApp.WebPortal.Shop
             return lOrderID;
         }
 
-        /// <summary>The cart is done: it keeps the ID of its final order and takes type lCartType.</summary>
+        /// <summary>The cart is done: it keeps the ID of its final order and takes type lCartType; the visitor's next product goes into a new cart.</summary>
         public static void gAfterOrderFinalSave(PortalInfo oPortalInfo, SalesOrder oSalesOrder, int lOrderID, int lShoppingCartID, int lCartType)
         {
             var oParams = new QueryParams("ShoppingCartID", lShoppingCartID);
             oParams.AddParamInt("OrderID", lOrderID);
             oParams.AddParamInt("CartType", lCartType);
             DataMethods2.glDBExecutePQ(oPortalInfo.oClientInfo, "UPDATE tdWPShoppingCarts SET OrderID=@OrderID, CartType=@CartType WHERE ShoppingCartID=@ShoppingCartID", oParams);
+            if (ShoppingCartFunctions.glGetCurrentShoppingCart(oPortalInfo) == lShoppingCartID) ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortalInfo, 0);
         }
 
         /// <summary>Prints the order's document (print form or SmartReport) into the archive on a background thread, with its own copy of the session (a ClientInfo's connection is not shared between threads).</summary>
