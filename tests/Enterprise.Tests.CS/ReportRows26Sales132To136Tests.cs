@@ -186,7 +186,8 @@ public class ReportRows26Sales132To136Tests
             Assert.Equal(new[] { "0", "10" }, gasColumn(rs, "Quantity"));
             rs = mrsRun(oClientInfo, "PriceLists", "<cboOrder>p.ProductNumber</cboOrder><txtPriceList>26050051</txtPriceList>");
             Assert.Equal(new[] { "P-2605-1", "P-2605-2", "P-2605-2" }, gasColumn(rs, "ProductNumber"));
-            Assert.Equal(new[] { "12,50", "40,00", "36,00" }, gasColumn(rs, "Price"));
+            // The report orders by product only: the two scale prices of P-2605-2 come in either order.
+            Assert.Equal(new[] { "12,50", "36,00", "40,00" }, gasColumn(rs, "Price").OrderBy(s => s));
             rs = mrsRun(oClientInfo, "PriceListsList", "<cboOrder>$1.PriceListDesc</cboOrder><cboCurrency>EUR</cboCurrency>");
             Assert.Equal(new[] { "Aktion 2605" }, masColumnWhere(rs, "ActionPriceList", "EntityPriceLists", "26050051"));
             Assert.Equal(new[] { "Inaktiv" }, masColumnWhere(rs, "PriceListType", "EntityPriceLists", "26050052"));
