@@ -30,6 +30,8 @@ Public Class ASPWebShopProductList
 
         sb.bAppend("<TR valign=""TOP"">")
         sb.bAppend("<TD Class=""" & oItem.wfStyleDetailProductListBackground & """ width=""100%"" height=""100%"" valign=""TOP"">")
+        ' The add button posts this step, as the cart's form posts its own (mSetDefaultAction, mlExecuteLastAction).
+        sb.bAppend("<INPUT TYPE=""HIDDEN"" name=""HIDDENCurrentAction"" Value=""" & ASPWebShopEnum.wfEnumShoppingCartActionRefresh.wfShoppingCartActionAdd & """ >")
         sb.bAppend(msGetProductList(oItem, bHotTopic))
         sb.bAppend("</TD>")
         sb.bAppend("</TR>")
