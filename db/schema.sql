@@ -8,6 +8,10 @@
 -- T-SQL's + joins strings; the stand-in turns + beside a string literal into ||, and this
 -- covers + between two string columns or parameters.
 CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
+-- T-SQL's ISNULL(x, '') gives x's type: '' is 0 for a number. The stand-in writes it as
+-- COALESCE(x, isnull_empty(x)).
+CREATE FUNCTION isnull_empty(x anyelement) RETURNS anyelement LANGUAGE plpgsql STABLE AS
+  $$ BEGIN RETURN CASE WHEN (SELECT typcategory FROM pg_type WHERE oid = pg_typeof(x)) = 'N' THEN '0' ELSE '' END; END $$;
 
 -- T-SQL's catalogue as the code asks it whether a table has a column (DataTools.gbExistDBField,
 -- DBConnection.GetDBVersion): OBJECT_ID and syscolumns, names compared without case.

@@ -346,6 +346,8 @@ namespace SqlServer
                 case "ISNULL":                                                         // T-SQL's ISNULL takes the first argument's type: an integer
                     if (a.Count == 2 && a[1].Count == 1 && a[1][0].K == 'n' && !a[1][0].S.Contains(".") && !(a[0].Count == 1 && Is(a[0][0], "NULL")))   // literal as the second one goes in as an untyped '0'
                         return "COALESCE(" + A(0) + ", '" + a[1][0].S + "')";
+                    if (a.Count == 2 && a[1].Count == 1 && a[1][0].S == "''" && !(a[0].Count == 1 && (a[0][0].K == 's' || Is(a[0][0], "NULL"))))   // and '' as 0 for a number, '' for a text
+                        return "COALESCE(" + A(0) + ", isnull_empty(" + A(0) + "))";
                     return "COALESCE(" + R(kids) + ")";
                 case "LEN": return "LENGTH(RTRIM(" + R(kids) + "))";
                 case "DATALENGTH": return "OCTET_LENGTH(" + R(kids) + ")";

@@ -13,7 +13,7 @@ Public Class ASPWebshopJobs30Tests
     Private Const sClient = "wf00000000-0000-0000-0000-000000003014"
 
     ' A request of the visitor to the shop's page: the query and, when given, the posted form.
-    Private Class ShopRequest
+    Friend Class ShopRequest
         Inherits HttpWorkerRequest
         Private ReadOnly msQuery As String, mabyForm As Byte()
         Public Sub New(sQuery As String, sForm As String)

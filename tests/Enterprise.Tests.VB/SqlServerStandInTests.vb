@@ -33,6 +33,7 @@ Public Class SqlServerStandInTests
         Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "DATEDIFF(month, '20240115', '20240301')", ""))
         Assert.Equal(Date.Today, DataMethods.gdtGetDBValue(oClientInfo, "DATEADD(dd, 0, DATEDIFF(dd, 0, GETDATE()))", ""))
         Assert.Equal("ab", DataMethods.gsGetDBValue(oClientInfo, "ISNULL(NULL, 'a') + 'b'", ""))
+        Assert.Equal("0|", DataMethods.gsGetDBValue(oClientInfo, "CAST(ISNULL(CAST(NULL AS int), '') AS nvarchar(5)) + '|' + ISNULL(CAST(NULL AS nvarchar(5)), '')", ""))
         Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "LEN('ab  ')", ""))
     End Sub
 
