@@ -18,8 +18,22 @@ Public Class CMSTransferTests
         DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSSiteGroups SET SiteGroupDesc='Ziel', SiteGroupTree='1.332.' WHERE SiteGroupID=332")
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCMSSites WHERE SiteDesc='Exportseite' AND SiteID<>331")
 
-        Assert.True(New ExportSiteGroup().bExecute(oClientInfo, 331, "Test331"), oClientInfo.oErrors.sErrText())
-        Assert.True(New ImportSiteGroup().bExecute(oClientInfo, 332, "Test331"), oClientInfo.oErrors.sErrText())
+        ' The import deletes every user data view nothing refers to (DataViewTools.bDeleteUnused):
+        ' the views other tests read are kept aside and put back afterwards.
+        Dim asViewTables = {"tsUserDataViewClauses", "tsUserDataViewReferences", "tsUserDataViewTables", "tsUserDataViews"}
+        For Each sTable In asViewTables
+            DataMethods2.glDBExecute(oClientInfo, "DROP TABLE IF EXISTS tmpKept" & sTable)
+            DataMethods2.glDBExecute(oClientInfo, "CREATE TABLE tmpKept" & sTable & " AS SELECT * FROM " & sTable)
+        Next
+        Try
+            Assert.True(New ExportSiteGroup().bExecute(oClientInfo, 331, "Test331"), oClientInfo.oErrors.sErrText())
+            Assert.True(New ImportSiteGroup().bExecute(oClientInfo, 332, "Test331"), oClientInfo.oErrors.sErrText())
+        Finally
+            For Each sTable In asViewTables
+                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " & sTable & " SELECT * FROM tmpKept" & sTable & " WHERE UserDataViewID NOT IN (SELECT UserDataViewID FROM tsUserDataViews)")
+                DataMethods2.glDBExecute(oClientInfo, "DROP TABLE tmpKept" & sTable)
+            Next
+        End Try
 
         Dim lNewSiteID = DataMethods.glGetDBValue(oClientInfo, "SiteID", "tdCMSSites", "SiteDesc='Exportseite' AND SiteID<>331")
         Assert.NotEqual(0, lNewSiteID)
