@@ -4282,6 +4282,17 @@ CREATE TABLE IF NOT EXISTS tdCMSShoppingCartPos (PosID integer PRIMARY KEY, Shop
 -- The cart's default customer (for a visitor without an account) comes from the country group of the
 -- delivery country, or from the group marked as the web shop's default.
 ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryGroup varchar(50);
+-- With UseShipmentCondition = 1 the cart's shipment position is priced by the delivery country's row
+-- (tdShipmentCountries and its price of quantity 0) and its scale prices, else by its country group's
+-- row and scale prices: a scale price applies from its ScaleAmount of the cart's value (CalculationBase
+-- 0) or weight in kg (1). Without a condition the web shop's default one (WebshopDefault = -1) is used.
+ALTER TABLE tdShipmentConditions ADD COLUMN IF NOT EXISTS WebshopDefault smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdShipmentCountryScalePrices (ShipmentCondName varchar(50) NOT NULL, CountryID varchar(10) NOT NULL,
+  ScaleAmount numeric(19,4) NOT NULL DEFAULT 0, PurchaseAmount numeric(19,4) NOT NULL DEFAULT 0, SalesAmount numeric(19,4) NOT NULL DEFAULT 0,
+  PRIMARY KEY (ShipmentCondName, CountryID, ScaleAmount));
+CREATE TABLE IF NOT EXISTS tdShipmentCountryGroupPrices (ShipmentCondName varchar(50) NOT NULL, CountryGroupName varchar(50) NOT NULL,
+  ScaleAmount numeric(19,4) NOT NULL DEFAULT 0, PurchaseAmount numeric(19,4) NOT NULL DEFAULT 0, SalesAmount numeric(19,4) NOT NULL DEFAULT 0,
+  PRIMARY KEY (ShipmentCondName, CountryGroupName, ScaleAmount));
 -- two products of the shop (issue 30's tries and tests: 3000001, 3000002)
 INSERT INTO tdProducts (ProductID, ProductNumber, Name1, ProductGroup, BaseUnit, SalesUnit, ProductType, Taxation) VALUES
   (3000001, 'P-3000001', 'Tasse', 'Waren', 'Stk', 'Stk', 1, 1), (3000002, 'P-3000002', 'Teller', 'Waren', 'Stk', 'Stk', 1, 1);
@@ -5278,6 +5289,10 @@ ON CONFLICT DO NOTHING;
 -- A payment's condition and sum under the names the order's payments carry them.
 ALTER TABLE tdSalesOrderPayments ADD COLUMN IF NOT EXISTS PaymentCondition integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS PaymentSum numeric(19,4) NOT NULL DEFAULT 0;
+-- The hits of a user's last external address search (ExternalAddressSearchTools), one row a hit.
+CREATE TABLE IF NOT EXISTS tdPOSTempExternalAddressSearch (ResultID integer PRIMARY KEY, UserInitials varchar(50), ResultPos integer NOT NULL DEFAULT 0,
+  EntryXML text, Name1 varchar(100), Street varchar(50), PostalCode varchar(20), City varchar(50), Country varchar(10), PhoneNr varchar(30),
+  FaxNr varchar(30), EMail varchar(80), Homepage varchar(255));
 
 -- ---------------------------------------------------------------------------------------------
 -- 143 BusinessTasks.Sales.Ebay: the listings (tdebayAuctions) whose product reservations
@@ -5384,9 +5399,10 @@ CREATE TABLE IF NOT EXISTS tdWebshopAttributes (WebShopID integer NOT NULL, Attr
 -- shop's shipment conditions and the shipment and payment fees per country.
 ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS DefaultCustomer integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdWebshopShipment (WebShopID integer NOT NULL, ShipmentCondName varchar(50) NOT NULL, PRIMARY KEY (WebShopID, ShipmentCondName));
-CREATE TABLE IF NOT EXISTS tdShipmentCountries (ShipmentCondName varchar(50) NOT NULL, CountryID varchar(10) NOT NULL, PRIMARY KEY (ShipmentCondName, CountryID));
-CREATE TABLE IF NOT EXISTS tdShipmentCountryPrices (ShipmentCondName varchar(50) NOT NULL, CountryID varchar(10) NOT NULL, PriceType smallint NOT NULL DEFAULT 0,
-  Price numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdShipmentCountries (ShipmentCondName varchar(50) NOT NULL, CountryID varchar(10) NOT NULL, PriceType smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (ShipmentCondName, CountryID));
+CREATE TABLE IF NOT EXISTS tdShipmentCountryPrices (ShipmentCondName varchar(50) NOT NULL, CountryID varchar(10) NOT NULL, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0, PurchaseAmount numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPaymentConditionCountries (ConditionID integer NOT NULL, CountryID varchar(10) NOT NULL, PriceType smallint NOT NULL DEFAULT 0,
   Price numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ConditionID, CountryID));
 -- Shop 14 offers payment on invoice (condition 1401).
@@ -5880,7 +5896,8 @@ ALTER TABLE tdShipmentConditions ADD COLUMN IF NOT EXISTS UseForType integer NOT
 ALTER TABLE tdShipmentCountries ADD COLUMN IF NOT EXISTS ExemptAmount numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS ExemptPriceType smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS HideInPortal smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdShipmentCountryGroups (ShipmentCondName varchar(50), CountryGroupName varchar(50), ExemptAmount numeric(19,4) NOT NULL DEFAULT 0,
-  ExemptPriceType smallint NOT NULL DEFAULT 0, HideInPortal smallint NOT NULL DEFAULT 0, PRIMARY KEY (ShipmentCondName, CountryGroupName));
+  ExemptPriceType smallint NOT NULL DEFAULT 0, HideInPortal smallint NOT NULL DEFAULT 0, PriceType smallint NOT NULL DEFAULT 0,
+  PurchaseAmount numeric(19,4) NOT NULL DEFAULT 0, SalesAmount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ShipmentCondName, CountryGroupName));
 INSERT INTO tsDataCombo (DataComboName, SourceQuery) VALUES ('WebshopCountries', 'SELECT CountryID, CountryDesc FROM tdCountries ORDER BY CountryDesc')
   ON CONFLICT DO NOTHING;
 ALTER TABLE tdCoupons ADD COLUMN IF NOT EXISTS WebshopDesc varchar(255);

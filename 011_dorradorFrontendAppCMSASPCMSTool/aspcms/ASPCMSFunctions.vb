@@ -27,7 +27,8 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
         End Function
 
         Public Function gbStatusSetValue(ByVal oInfo As ASPCMSInfo, ByVal lStatusID As Integer, ByVal vntValue As Object) As Boolean
-            oInfo.oCMSInfos.Prop("Status_" & lStatusID) = gsCStr(vntValue)
+            ' Status 0 is none (a configuration's status column left empty, as the login's target status): it keeps no value.
+            If lStatusID <> 0 Then oInfo.oCMSInfos.Prop("Status_" & lStatusID) = gsCStr(vntValue)
             Return True
         End Function
 

@@ -34,6 +34,11 @@ Namespace Global.dorrador.FrontendApp.CMS.ASPCMS
                     If sKey IsNot Nothing AndAlso sKey.StartsWith("S") AndAlso Integer.TryParse(sKey.Substring(1).Replace("_", "-"), Nothing) Then ASPCMSFunctions.gbStatusSetValue(oInfo, CInt(sKey.Substring(1).Replace("_", "-")), oInfo.oRequest.QueryString(sKey))
                 Next
             End If
+            ' The visitor's customer and country that the login (026) keeps in CMSInfos and in the client's session cache,
+            ' where the cart (032) reads them: the client info is made anew for each request, CMSInfos is kept.
+            For Each sKey As String In {"Global_CustomerID", "Global_CountryID"}
+                If oInfo.oCMSInfos.bPropExists(sKey) Then oInfo.oClientInfo.oSessionCache.gbSetValue("DataView", "Info", sKey, oInfo.oCMSInfos.vntProp(sKey))
+            Next
             Return msBuildPage(oInfo, lSiteID, lGroupID, True)
         End Function
 
