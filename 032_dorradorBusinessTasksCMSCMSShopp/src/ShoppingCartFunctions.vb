@@ -932,7 +932,7 @@ Public Class ShoppingCartFunctions
             End If
 
             ' Versandkostenstaffeln auf aktuelle Scalebasis abstimmen
-            rs = grsGetDBRecordset(oClientInfo, "ScaleAmount,PurchaseAmount,SalesAmount", "tdShipmentCountryGroupPrices", "ShipmentCondName=" & gsStr2Sql(sShipmentCondName) & " AND CountryGroupName=" & gsStr2Sql(sCountryGroup), "", "")
+            rs = grsGetDBRecordset(oClientInfo, "ScaleAmount,PurchaseAmount,SalesAmount", "tdShipmentCountryGroupPrices", "ShipmentCondName=" & gsStr2Sql(sShipmentCondName) & " AND CountryGroupName=" & gsStr2Sql(sCountryGroup), "", "ScaleAmount")
 
             While (Not rs.EOF)
                 cSubTotal = rs.Fields("ScaleAmount").cValue

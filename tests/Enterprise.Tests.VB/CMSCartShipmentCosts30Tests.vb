@@ -32,7 +32,7 @@ Public Class CMSCartShipmentCosts30Tests
             "INSERT INTO tdCountryGroups (CountryGroupName) VALUES ('GRP30h2')",
             "INSERT INTO tdCountries (CountryID, CountryGroup) VALUES ('H2A', 'GRP30h2'), ('H2B', NULL), ('H2C', NULL)",
             "INSERT INTO tdShipmentCountryGroups (ShipmentCondName, CountryGroupName, PriceType, SalesAmount, PurchaseAmount) VALUES ('VERS30h2', 'GRP30h2', 0, 8, 4)",
-            "INSERT INTO tdShipmentCountryGroupPrices (ShipmentCondName, CountryGroupName, ScaleAmount, SalesAmount, PurchaseAmount) VALUES ('VERS30h2', 'GRP30h2', 10, 5.5, 3), ('VERS30h2', 'GRP30h2', 100, 0, 0)",
+            "INSERT INTO tdShipmentCountryGroupPrices (ShipmentCondName, CountryGroupName, ScaleAmount, SalesAmount, PurchaseAmount) VALUES ('VERS30h2', 'GRP30h2', 100, 0, 0), ('VERS30h2', 'GRP30h2', 10, 5.5, 3)",
             "INSERT INTO tdShipmentCountries (ShipmentCondName, CountryID, PriceType) VALUES ('VERS30h2', 'H2B', 0)",
             "INSERT INTO tdShipmentCountryPrices (ShipmentCondName, CountryID, Quantity, Price, PurchaseAmount) VALUES ('VERS30h2', 'H2B', 0, 9, 5)",
             "INSERT INTO tdShipmentCountryScalePrices (ShipmentCondName, CountryID, ScaleAmount, SalesAmount, PurchaseAmount) VALUES ('VERS30h2', 'H2B', 15, 3.5, 2), ('VERS30h2', 'H2B', 50, 1, 1)",
