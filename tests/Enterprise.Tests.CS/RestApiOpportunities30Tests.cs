@@ -1,13 +1,7 @@
 using static TestSession;
 using System.Linq;
-using System.Net;
-using System.Net.Http;
-using System.Security.Principal;
-using System.Threading;
-using System.Web.Http;
 using dorrador.BusinessTasks.Base.RestApi;
 using dorrador.Sys.Data;
-using Newtonsoft.Json.Linq;
 using Xunit;
 using QueryParams = dorrador.Sys.Data.QueryParams;
 
@@ -33,26 +27,11 @@ public class RestApiOpportunities30Tests
             DataMethods2.glDBExecute(oClientInfo, sSql);
         var oParams = new QueryParams("Hash", UserPwd.gsGetPWDHash(oClientInfo, "api30c", "geheim30c"));
         DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdAPIConnections (APIConnectionID,LoginName,PasswordHash,Owner) VALUES (3000301,'api30c',@Hash,'ADM')", oParams);
-        string sSession = "wf00000000-0000-0000-0000-000003000301";
-        var oSession = new QueryParams("NewID", sSession);
-        oSession.AddParam("ClientID", oClientInfo.sClientID);
-        DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tsClients WHERE ClientID=@NewID", oSession);
-        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tsClients (ClientID,FirstAccess,LastAccess,UserInitials,ClientInfo) " +
-            "SELECT @NewID,FirstAccess,GETDATE(),UserInitials,ClientInfo FROM tsClients WHERE ClientID=@ClientID", oSession);
-
-        IPrincipal oBefore = Thread.CurrentPrincipal;
-        Thread.CurrentPrincipal = new GenericPrincipal(new BasicAuthenticationIdentity("api30c", "geheim30c") { sClientID = sSession }, null);
-        try
-        {
-            var oController = new EntitySetController { Request = new HttpRequestMessage(HttpMethod.Get, "http://127.0.0.1/api/VerkaufAuftragschancen"), Configuration = new HttpConfiguration() };
-            HttpResponseMessage oResponse = oController.Get("VerkaufAuftragschancen");
-            Assert.Equal(HttpStatusCode.OK, oResponse.StatusCode);
-            var aoRows = JObject.FromObject(((ObjectContent)oResponse.Content).Value)["value"].Where(o => ((string)o["Chancenbeschreibung"]).StartsWith("Chance 30")).ToArray();
-            Assert.Single(aoRows);
-            Assert.Equal("Chance 30 A", (string)aoRows[0]["Chancenbeschreibung"]);
-            Assert.Equal(2000m, (decimal)aoRows[0]["BewerteterAuftragswert"]);
-            Assert.StartsWith("Warm 30 (40", (string)aoRows[0]["Chancenbewertung"]);
-        }
-        finally { Thread.CurrentPrincipal = oBefore; }
+        var aoRows = RestApiSupportActionsTests.maoGet(oClientInfo, "VerkaufAuftragschancen", "api30c", "geheim30c", "wf00000000-0000-0000-0000-000003000301")
+            .Where(o => ((string)o["Chancenbeschreibung"]).StartsWith("Chance 30")).ToArray();
+        Assert.Single(aoRows);
+        Assert.Equal("Chance 30 A", (string)aoRows[0]["Chancenbeschreibung"]);
+        Assert.Equal(2000m, (decimal)aoRows[0]["BewerteterAuftragswert"]);
+        Assert.StartsWith("Warm 30 (40", (string)aoRows[0]["Chancenbewertung"]);
     }
 }

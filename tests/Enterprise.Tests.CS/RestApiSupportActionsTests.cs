@@ -16,17 +16,17 @@ using QueryParams = dorrador.Sys.Data.QueryParams;
 // setting gives none.
 public class RestApiSupportActionsTests
 {
-    static JToken[] maoGet(ClientInfo oClientInfo, string sEntitySet)
+    internal static JToken[] maoGet(ClientInfo oClientInfo, string sEntitySet, string sLogin = "api308", string sPassword = "geheim308",
+        string sSession = "wf00000000-0000-0000-0000-000003008001")
     {
         // Each request logs its session off, so every request gets a fresh copy of the test session.
-        string sSession = "wf00000000-0000-0000-0000-000003008001";
         var oSession = new QueryParams("NewID", sSession);
         oSession.AddParam("ClientID", oClientInfo.sClientID);
         DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tsClients WHERE ClientID=@NewID", oSession);
         DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tsClients (ClientID,FirstAccess,LastAccess,UserInitials,ClientInfo) " +
             "SELECT @NewID,FirstAccess,GETDATE(),UserInitials,ClientInfo FROM tsClients WHERE ClientID=@ClientID", oSession);
         IPrincipal oBefore = Thread.CurrentPrincipal;
-        Thread.CurrentPrincipal = new GenericPrincipal(new BasicAuthenticationIdentity("api308", "geheim308") { sClientID = sSession }, null);
+        Thread.CurrentPrincipal = new GenericPrincipal(new BasicAuthenticationIdentity(sLogin, sPassword) { sClientID = sSession }, null);
         try
         {
             var oController = new EntitySetController { Request = new HttpRequestMessage(HttpMethod.Get, "http://127.0.0.1/api/" + sEntitySet), Configuration = new HttpConfiguration() };

@@ -14,75 +14,10 @@ Public Class ASPWebshopJobs30Tests
 
     ' A request of the visitor to the shop's page: the query and, when given, the posted form.
     Friend Class ShopRequest
-        Inherits HttpWorkerRequest
-        Private ReadOnly msQuery As String, mabyForm As Byte()
+        Inherits TestRequest
         Public Sub New(sQuery As String, sForm As String)
-            msQuery = "ClientID=" & sClient & "&" & sQuery
-            If sForm IsNot Nothing Then mabyForm = Text.Encoding.UTF8.GetBytes(sForm)
-        End Sub
-        Public Overrides Function GetKnownRequestHeader(index As Integer) As String
-            If mabyForm Is Nothing Then Return Nothing
-            If index = HeaderContentType Then Return "application/x-www-form-urlencoded"
-            If index = HeaderContentLength Then Return CStr(mabyForm.Length)
-            Return Nothing
-        End Function
-        Public Overrides Function GetPreloadedEntityBody() As Byte()
-            Return mabyForm
-        End Function
-        Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
-            Return True
-        End Function
-        Public Overrides Function GetHttpVerbName() As String
-            Return If(mabyForm Is Nothing, "GET", "POST")
-        End Function
-        Public Overrides Function GetUriPath() As String
-            Return "/Shop/Shop.aspx"
-        End Function
-        Public Overrides Function GetFilePath() As String
-            Return "/Shop/Shop.aspx"
-        End Function
-        Public Overrides Function GetAppPath() As String
-            Return "/"
-        End Function
-        Public Overrides Function GetAppPathTranslated() As String
-            Return IO.Path.GetTempPath()
-        End Function
-        Public Overrides Function GetQueryString() As String
-            Return msQuery
-        End Function
-        Public Overrides Function GetRawUrl() As String
-            Return "/Shop/Shop.aspx?" & msQuery
-        End Function
-        Public Overrides Function GetHttpVersion() As String
-            Return "HTTP/1.1"
-        End Function
-        Public Overrides Function GetRemoteAddress() As String
-            Return "127.0.0.1"
-        End Function
-        Public Overrides Function GetRemotePort() As Integer
-            Return 0
-        End Function
-        Public Overrides Function GetLocalAddress() As String
-            Return "127.0.0.1"
-        End Function
-        Public Overrides Function GetLocalPort() As Integer
-            Return 80
-        End Function
-        Public Overrides Sub SendStatus(statusCode As Integer, statusDescription As String)
-        End Sub
-        Public Overrides Sub SendKnownResponseHeader(index As Integer, value As String)
-        End Sub
-        Public Overrides Sub SendUnknownResponseHeader(name As String, value As String)
-        End Sub
-        Public Overrides Sub SendResponseFromMemory(data() As Byte, length As Integer)
-        End Sub
-        Public Overrides Sub SendResponseFromFile(filename As String, offset As Long, length As Long)
-        End Sub
-        Public Overrides Sub SendResponseFromFile(handle As IntPtr, offset As Long, length As Long)
-        End Sub
-        Public Overrides Sub FlushResponse(finalFlush As Boolean)
-        End Sub
-        Public Overrides Sub EndOfRequest()
+            MyBase.New("/Shop/Shop.aspx", "ClientID=" & sClient & "&" & sQuery, "application/x-www-form-urlencoded",
+                       If(sForm Is Nothing, Nothing, Text.Encoding.UTF8.GetBytes(sForm)))
         End Sub
     End Class
 

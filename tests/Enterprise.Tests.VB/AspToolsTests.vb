@@ -211,67 +211,15 @@ Public Class AspToolsTests
 
     ' A browser's form post with one file, as ASP.NET hands it to the page.
     Private Class UploadRequest
-        Inherits HttpWorkerRequest
-        Private ReadOnly mabyBody As Byte()
+        Inherits TestRequest
         Public Sub New(sFileName As String, abyFile As Byte())
+            MyBase.New("/upload.aspx", "", "multipart/form-data; boundary=b1", mabyBody(sFileName, abyFile))
+        End Sub
+        Private Shared Function mabyBody(sFileName As String, abyFile As Byte()) As Byte()
             Dim sHead = "--b1" & vbCrLf & "Content-Disposition: form-data; name=""file""; filename=""" & sFileName & """" & vbCrLf &
                         "Content-Type: text/plain" & vbCrLf & vbCrLf
-            mabyBody = Text.Encoding.ASCII.GetBytes(sHead).Concat(abyFile).Concat(Text.Encoding.ASCII.GetBytes(vbCrLf & "--b1--" & vbCrLf)).ToArray()
-        End Sub
-        Public Overrides Function GetKnownRequestHeader(index As Integer) As String
-            If index = HeaderContentType Then Return "multipart/form-data; boundary=b1"
-            If index = HeaderContentLength Then Return CStr(mabyBody.Length)
-            Return Nothing
+            Return Text.Encoding.ASCII.GetBytes(sHead).Concat(abyFile).Concat(Text.Encoding.ASCII.GetBytes(vbCrLf & "--b1--" & vbCrLf)).ToArray()
         End Function
-        Public Overrides Function GetPreloadedEntityBody() As Byte()
-            Return mabyBody
-        End Function
-        Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
-            Return True
-        End Function
-        Public Overrides Function GetHttpVerbName() As String
-            Return "POST"
-        End Function
-        Public Overrides Function GetUriPath() As String
-            Return "/upload.aspx"
-        End Function
-        Public Overrides Function GetQueryString() As String
-            Return ""
-        End Function
-        Public Overrides Function GetRawUrl() As String
-            Return "/upload.aspx"
-        End Function
-        Public Overrides Function GetHttpVersion() As String
-            Return "HTTP/1.1"
-        End Function
-        Public Overrides Function GetRemoteAddress() As String
-            Return "127.0.0.1"
-        End Function
-        Public Overrides Function GetRemotePort() As Integer
-            Return 0
-        End Function
-        Public Overrides Function GetLocalAddress() As String
-            Return "127.0.0.1"
-        End Function
-        Public Overrides Function GetLocalPort() As Integer
-            Return 80
-        End Function
-        Public Overrides Sub SendStatus(statusCode As Integer, statusDescription As String)
-        End Sub
-        Public Overrides Sub SendKnownResponseHeader(index As Integer, value As String)
-        End Sub
-        Public Overrides Sub SendUnknownResponseHeader(name As String, value As String)
-        End Sub
-        Public Overrides Sub SendResponseFromMemory(data() As Byte, length As Integer)
-        End Sub
-        Public Overrides Sub SendResponseFromFile(filename As String, offset As Long, length As Long)
-        End Sub
-        Public Overrides Sub SendResponseFromFile(handle As IntPtr, offset As Long, length As Long)
-        End Sub
-        Public Overrides Sub FlushResponse(finalFlush As Boolean)
-        End Sub
-        Public Overrides Sub EndOfRequest()
-        End Sub
     End Class
 
     <Fact>
