@@ -23,7 +23,8 @@ public class PortalElements30gTests : IClassFixture<AspSystemTests.WebApp>
         moApp = oApp;
     }
 
-    static WPPage goPage(ClientInfo oClientInfo, int lPageID, string sQuery, params string[] asForm)
+    // A portal page (WPPage) built for a request with the query and, when given, the posted form fields.
+    internal static WPPage goPage(ClientInfo oClientInfo, int lPageID, string sQuery, params string[] asForm)
     {
         var oRequest = new HttpRequest("", "http://127.0.0.1/Portal.aspx", sQuery);
         NameValueCollection oForm = oRequest.Form;

@@ -1,6 +1,4 @@
 using static TestSession;
-using System.Collections.Specialized;
-using System.Reflection;
 using System.Web;
 using dorrador.FrontendApp.WebPortal.Base;
 using dorrador.Sys.Data;
@@ -67,16 +65,7 @@ public class PortalShop30bTests
         }
     }
 
-    static WPPage goPost(ClientInfo oClientInfo, int lPageID, params string[] asForm)
-    {
-        var oRequest = new HttpRequest("", "http://127.0.0.1/Portal.aspx", "");
-        NameValueCollection oForm = oRequest.Form;
-        typeof(NameObjectCollectionBase).GetProperty("IsReadOnly", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(oForm, false);
-        for (int i = 0; i < asForm.Length; i += 2) oForm[asForm[i]] = asForm[i + 1];
-        var oPage = new WPPage();
-        Assert.True(oPage.bInit(new PortalInfo(oClientInfo, 1, oRequest), lPageID));
-        return oPage;
-    }
+    static WPPage goPost(ClientInfo oClientInfo, int lPageID, params string[] asForm) => PortalElements30gTests.goPage(oClientInfo, lPageID, "", asForm);
 
     [Fact]
     public void DeliveryAddressFormSavesANewAddressIntoTheCart()

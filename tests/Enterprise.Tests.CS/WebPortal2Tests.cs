@@ -1,7 +1,5 @@
 using static TestSession;
-using System.Collections.Specialized;
 using System.Data;
-using System.Reflection;
 using System.Web;
 using dorrador.FrontendApp.WebPortal.Base;
 using dorrador.Sys.Data;
@@ -21,12 +19,7 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
         moApp = oApp;
     }
 
-    static WPPage goPage(ClientInfo oClientInfo, int lPageID, string sQuery)
-    {
-        var oPage = new WPPage();
-        Assert.True(oPage.bInit(new PortalInfo(oClientInfo, 1, new HttpRequest("", "http://127.0.0.1/Portal.aspx", sQuery)), lPageID));
-        return oPage;
-    }
+    static WPPage goPage(ClientInfo oClientInfo, int lPageID, string sQuery) => PortalElements30gTests.goPage(oClientInfo, lPageID, sQuery);
 
     [Fact]
     public void CacheContainerServesTheDrawnPriceUntilItExpires()
@@ -170,16 +163,7 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
             msClause(oClientInfo, "SearchText=P-9471", "ShopProductClause")));
     }
     // A page whose request carries the posted form fields (name, value, ...), as the elements read them.
-    static WPPage goPost(ClientInfo oClientInfo, int lPageID, params string[] asForm)
-    {
-        var oRequest = new HttpRequest("", "http://127.0.0.1/Portal.aspx", "");
-        NameValueCollection oForm = oRequest.Form;
-        typeof(NameObjectCollectionBase).GetProperty("IsReadOnly", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(oForm, false);
-        for (int i = 0; i < asForm.Length; i += 2) oForm[asForm[i]] = asForm[i + 1];
-        var oPage = new WPPage();
-        Assert.True(oPage.bInit(new PortalInfo(oClientInfo, 1, oRequest), lPageID));
-        return oPage;
-    }
+    static WPPage goPost(ClientInfo oClientInfo, int lPageID, params string[] asForm) => PortalElements30gTests.goPage(oClientInfo, lPageID, "", asForm);
 
     [Fact]
     public void CouponElementPutsTheCouponIntoTheCartOnce()

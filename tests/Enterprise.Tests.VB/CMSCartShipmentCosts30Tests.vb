@@ -9,14 +9,6 @@ Imports dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInLogin
 ' scale price (H2A: 5.50 from 10) says; a country with neither (H2C) ships for 0.
 Public Class CMSCartShipmentCosts30Tests
 
-    Private Shared Sub mPost(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ParamArray asFields() As String)
-        oInfo.colFormParameter = New dorrador.Sys.Tools.Collection
-        For i = 0 To asFields.Length - 1 Step 2
-            oInfo.colFormParameter.Add(New ASPCMSParameter(asFields(i), {asFields(i + 1)}), asFields(i))
-        Next
-        ASPCMSMain.gsGetPage(oInfo, lSiteID, 1)
-    End Sub
-
     <Fact>
     Public Sub ShipmentPositionIsPricedByTheCountryElseItsGroupAndTheOrderTakesIt()
         Dim oClientInfo = CMSTests.goCMSInfo().oClientInfo
@@ -49,13 +41,13 @@ Public Class CMSCartShipmentCosts30Tests
                 Dim oInfo = CMSTests.goCMSInfo()
                 ClientValues.gbClearClientValue(oInfo.oClientInfo, "Portal_ShoppingCart")
                 Assert.True(New Login().gbSetPWD(oInfo.oClientInfo, 1000, CInt(oCase(0)), "Geheim30"))
-                mPost(oInfo, 26, "FormSiteTypeClass3", "26", "cmdLogon", "OK", "txtUser", "K-" & oCase(0), "txtEMail", oCase(1) & "@example.com", "txtPwd", "Geheim30")
+                CMSShoppingCartTests.mPost(oInfo, 26, "FormSiteTypeClass3", "26", "cmdLogon", "OK", "txtUser", "K-" & oCase(0), "txtEMail", oCase(1) & "@example.com", "txtPwd", "Geheim30")
                 Assert.Equal(CInt(oCase(0)), oInfo.oCMSInfos.lProp("Global_CustomerID", 0))
                 Dim lBefore = DataMethods.glGetDBValue(oClientInfo, "MaxRecordID", "tsRecordIDs", "TableName='tdSalesOrders'")
-                mPost(oInfo, 29, "FormSiteTypeClass17", "29", "cmdShoppingCartAdd", "OK", "txtCartQuantityAdd3000001_0", "2", "txtCartQuantityAdd3000002_0", "1")
+                CMSShoppingCartTests.mPost(oInfo, 29, "FormSiteTypeClass17", "29", "cmdShoppingCartAdd", "OK", "txtCartQuantityAdd3000001_0", "2", "txtCartQuantityAdd3000002_0", "1")
                 ' The cart page (292) updates the cart to the shipment condition chosen, which prices the position on the cart's value.
-                mPost(oInfo, 292, "FormSiteTypeClass18", "292", "cmdUpdateCart", "OK", "cboShipmentCondition", "VERS30h2")
-                mPost(oInfo, 291, "FormSiteTypeClass20", "291", "cmdShoppingCartCreateOrder", "OK")
+                CMSShoppingCartTests.mPost(oInfo, 292, "FormSiteTypeClass18", "292", "cmdUpdateCart", "OK", "cboShipmentCondition", "VERS30h2")
+                CMSShoppingCartTests.mPost(oInfo, 291, "FormSiteTypeClass20", "291", "cmdShoppingCartCreateOrder", "OK")
                 Dim lOrderID = DataMethods.glGetDBValue(oClientInfo, "MaxRecordID", "tsRecordIDs", "TableName='tdSalesOrders'")
                 Assert.True(lOrderID > lBefore, oCase(0))
                 Assert.Equal(CInt(oCase(0)), DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdSalesOrders", "OrderID=" & lOrderID))

@@ -6,7 +6,7 @@ Imports dorrador.FrontendApp.CMS.ASPCMS
 ' 29) and orders it (site 291): the cart becomes a sales order of the customer.
 Public Class CMSShoppingCartTests
 
-    Private Shared Sub mPost(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ParamArray asFields() As String)
+    Friend Shared Sub mPost(ByVal oInfo As ASPCMSInfo, ByVal lSiteID As Integer, ParamArray asFields() As String)
         oInfo.colFormParameter = New dorrador.Sys.Tools.Collection
         For i = 0 To asFields.Length - 1 Step 2
             oInfo.colFormParameter.Add(New ASPCMSParameter(asFields(i), {asFields(i + 1)}), asFields(i))
