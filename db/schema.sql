@@ -2969,6 +2969,18 @@ INSERT INTO tdWPPages (PageID, PortalID, ParentPage, PageIndex, PageDesc, ShowIn
 INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID)
   SELECT 30000 + ROW_NUMBER() OVER (ORDER BY ElementTypeID), 1, 3000 + ROW_NUMBER() OVER (ORDER BY ElementTypeID), 0, 1, TypeName, ElementTypeID
   FROM tdWPElementTypes WHERE ElementTypeID BETWEEN 8102 AND 8425 ON CONFLICT DO NOTHING;
+-- 081's tab register and its tab pages (8100, 8101): page 3039 holds a register of three tabs, the
+-- third kept for the permission group Partner (tdWPRecordPermissions, entity 5600 = elements).
+INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
+  (8100, 'TabRegister', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.TabRegister'),
+  (8101, 'TabRegisterPage', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.TabRegisterPage') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPages (PageID, PortalID, ParentPage, PageIndex, PageDesc, ShowInMenu, CheckRights) VALUES (3039, 1, 0, 30, 'TabRegister', 0, 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
+  (30039, 1, 3039, 0, 1, 'TabRegister', 8100), (30040, 1, 3039, 30039, 1, 'TabVersand', 8101), (30041, 1, 3039, 30039, 2, 'TabZahlung', 8101),
+  (30042, 1, 3039, 30039, 3, 'TabPartner', 8101) ON CONFLICT DO NOTHING;
+INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (30040, 'Text', '', 'Versand'), (30041, 'Text', '', 'Zahlung'),
+  (30042, 'Text', '', 'Nur Partner') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPRecordPermissions (EntityID, RecordID, PermissionGroup) VALUES (5600, 30042, 'Partner') ON CONFLICT DO NOTHING;
 INSERT INTO tdWPPictureLists (ElementID, OrderIndex, PicturePath) VALUES (30004, 1, 'bilder/tasse.jpg'), (30004, 2, 'bilder/teller.jpg');
 INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (72, 'ValueTextNet', '', '$1 Stk.: $4 MwSt. ($3 %) auf $2')
   ON CONFLICT DO NOTHING;

@@ -339,4 +339,18 @@ public class PortalElements30gTests : IClassFixture<AspSystemTests.WebApp>
             "INSERT INTO tdWPShops (ShopID, PortalID, ShopName, StartCatalog, OldPriceListID) VALUES (30700000, 30700000, 'Shop 30g', 30700001, 30700000)",
             "INSERT INTO tdPriceListProducts (PriceListID, ProductID, Price) VALUES (30700000, 30700003, 2)");
     }
+
+    // 081's tab register on page 3039 (db/schema.sql): a tab link a tab page the visitor may see,
+    // pointing at the page's panel; the tab kept for the group Partner is left out for a guest.
+    [Fact]
+    public void TabRegisterLinksTheTabPagesTheVisitorMaySee()
+    {
+        string sPage = moApp.sRequest("Portal.aspx?ClientID=" + ClientID + "&PortalID=1&PageID=3039");
+        Assert.Contains("<a href=\"#TabVersand\" id=\"TabRegister_A1\" >Versand</a>", sPage);
+        Assert.Contains("<a href=\"#TabZahlung\" id=\"TabRegister_A2\" >Zahlung</a>", sPage);
+        Assert.Contains("<div id=\"TabVersand\">", sPage);
+        Assert.DoesNotContain("Nur Partner", sPage);
+        Assert.DoesNotContain("TabPartner", sPage);
+        Assert.Contains("$(\"#TabRegister\").tabs();", sPage);
+    }
 }
