@@ -82,8 +82,9 @@ Public Class BaseAccountingTests
         Assert.ThrowsAny(Of Exception)(Function() TaxMatrixT.gbUpdateTaxMatrix(oClientInfo, True, "<Dlg><cboTax1_x_2>3</cboTax1_x_2></Dlg>"))
         Assert.Equal("1,3,-1,6,6;9,9,0,7,7", gsRows(oClientInfo, "TaxProduct,TaxBusinessPartner,SalesTax,TaxGroup,TaxGroupThreshold", "tdTaxMatrix", "", oParams, "TaxProduct,TaxBusinessPartner"))
 
-        ' The schema's row of this side, which the saves replaced, is saved back for the other tests.
+        ' The schema's rows of both sides, which the saves replaced, are saved back for the other tests.
         Assert.True(TaxMatrixT.gbUpdateTaxMatrix(oClientInfo, True, "<Dlg><cboTax1_1_1>1</cboTax1_1_1></Dlg>"))
+        Assert.True(TaxMatrixT.gbUpdateTaxMatrix(oClientInfo, False, "<Dlg><cboTax1_1_1>2</cboTax1_1_1></Dlg>"))
     End Sub
 
     <Fact>
