@@ -29,8 +29,9 @@ void Page_Load(object sender, EventArgs e)
             string sValue = Request["Value"] ?? "", sName = "WebPortalParams_FilterElementValue_" + lContainerID + "_" + lElementID;
             var oElement = new dorrador.Sys.Data.QueryParams("ElementID", lElementID);
             oElement.AddParamInt("ContainerID", lContainerID);
+            oElement.AddParamInt("PortalID", oInfo.lPortalID);
             if (lContainerID == 0 || !dorrador.Sys.Data.DataMethods.gbDBExistsPQ(oClientInfo, "ElementID", "tdWPElements",
-                "ElementID=@ElementID AND PortalID=" + oInfo.lPortalID + " AND (ParentElement=@ContainerID OR ParentElement IN (SELECT ElementID FROM tdWPElements WHERE ParentElement=@ContainerID))", oElement))
+                "ElementID=@ElementID AND PortalID=@PortalID AND (ParentElement=@ContainerID OR ParentElement IN (SELECT ElementID FROM tdWPElements WHERE ParentElement=@ContainerID))", oElement))
             { mError(400); return; }
             if (lMode == 0) sName += mlParam("IsScaleValueFrom") != 0 ? "_FROM" : "_To";
             else if (lMode == 1 || lMode == 2 || lMode == 4)
