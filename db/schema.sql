@@ -5786,6 +5786,37 @@ INSERT INTO tdResources (ResourceID, ResourceDesc) VALUES (26610001, 'Bohrer 26g
 INSERT INTO tsTempPPSPlanning (EntryID, UserInitials, PPSOrderID, PPSOrderWorkplanPosID, AllocDesc, AllocFrom, AllocTo, ResourceGroupID, ResourceID) VALUES
   (26610001, 'ADM', 26610001, 26610001, 'Fräsen', '2037-06-01 08:00', '2037-06-01 12:00', 26610001, 0),
   (26610002, 'ADM', 26610001, 26610002, 'Bohren', '2037-06-01 12:00', '2037-06-01 16:00', 26610002, 26610001) ON CONFLICT DO NOTHING;
+-- 117's server processes: the resource workload per day (CreateResourceWorkloadStats, over the
+-- resources of a catalog and the times booked on a position's planned time); the planning rows'
+-- values before a refresh, whether their work has started and the resource a time was confirmed
+-- on in advance (RefreshConfirmedTimes); the rows' catalog and planned duration and each
+-- resource's free seconds a day (RePlanWorkingTimeSlots); the PPS state whose quantity is
+-- commissioned (state 2), the stock transfer that books them (movement type 20) and the commission batches with their positions and the PPS order
+-- positions each serves (CreateNewCommissionBatch, CommissionBatchStockBooking).
+CREATE TABLE IF NOT EXISTS tdStatResourceWorkloads (ResourceID integer NOT NULL, Date timestamp NOT NULL, ResourceGroupID integer NOT NULL DEFAULT 0,
+  AvailableAmount numeric(19,4) NOT NULL DEFAULT 0, PPSPlannedAmount numeric(19,4) NOT NULL DEFAULT 0, PlannedAmount numeric(19,4) NOT NULL DEFAULT 0,
+  PPSUsedAmount numeric(19,4) NOT NULL DEFAULT 0, UsedAmount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ResourceID, Date));
+CREATE TABLE IF NOT EXISTS tdResourceCatalogResources (ResourceCatalogID integer NOT NULL, ResourceID integer NOT NULL, PRIMARY KEY (ResourceCatalogID, ResourceID));
+ALTER TABLE tdPPSJournalTimes ADD COLUMN IF NOT EXISTS PPSOrderPosTimeID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ResourceID integer NOT NULL DEFAULT 0;
+ALTER TABLE tsTempPPSPlanning ADD COLUMN IF NOT EXISTS TempAllocFrom timestamp, ADD COLUMN IF NOT EXISTS TempAllocTo timestamp,
+  ADD COLUMN IF NOT EXISTS TempAllocAmount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PPSOrderPosTimeID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS IsStarted smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ResourceCatalogID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TempResourceID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Duration integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdPPSPreConfirmTimes (PPSOrderPosTimeID integer PRIMARY KEY, ResourceID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tsTempPPSPlanningResources (UserInitials varchar(50), ResourceID integer NOT NULL DEFAULT 0, AllocationDate timestamp,
+  MaxAvailableSeconds numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSStateActions (StateID integer PRIMARY KEY, CommissionCheck smallint NOT NULL DEFAULT 0);
+INSERT INTO tdPPSStateActions (StateID, CommissionCheck) VALUES (2, -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdStockMovementTypes (MovementID, MovementDesc, TransferWarehouse, MovementExclusion) VALUES (20, 'PPS-Bereitstellung', -1, 'Stock') ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdPPSCommissionBatches (CommissionBatchID integer PRIMARY KEY, CommissionBatchDesc varchar(255), CreationUser varchar(50),
+  CreationDate timestamp, DivisionNr integer NOT NULL DEFAULT 0, StockSessionID integer NOT NULL DEFAULT 0, ProcessedDate timestamp, ProcessedUser varchar(50));
+CREATE TABLE IF NOT EXISTS tdPPSCommissionBatchPos (CommissionBatchPosID integer PRIMARY KEY, CommissionBatchID integer NOT NULL DEFAULT 0,
+  ProductID integer NOT NULL DEFAULT 0, MainVariantID integer NOT NULL DEFAULT 0, ProductInfo text, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  BaseUnit varchar(50), Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), SourceWarehouseID integer NOT NULL DEFAULT 0,
+  TargetWarehouseID integer NOT NULL DEFAULT 0, StockPosID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSCommissionBatchPosReferences (BatchPosReferenceID integer PRIMARY KEY, CommissionBatchPosID integer NOT NULL DEFAULT 0,
+  PPSOrderPosID integer NOT NULL DEFAULT 0, PPSOrderID integer NOT NULL DEFAULT 0, ProposeQuantity numeric(19,4) NOT NULL DEFAULT 0, ProposeUnit varchar(50),
+  BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, BaseUnit varchar(50), Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50));
 
 -- ---------------------------------------------------------------------------------------------
 -- 038 jobs: a production order made from a sales order position (released bill 9384 of product
