@@ -3456,6 +3456,11 @@ ALTER TABLE tdDivisions ADD COLUMN IF NOT EXISTS CostCenter integer NOT NULL DEF
 CREATE TABLE IF NOT EXISTS tdCustomerSalesOrderStates (CustomerID integer, OrderType integer, OrderState integer NOT NULL DEFAULT 0,
   InvoiceTo smallint NOT NULL DEFAULT 0, CentralTransactor smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCentralTransactors (TransactorID integer PRIMARY KEY, TransactorCustomerID integer NOT NULL DEFAULT 0);
+-- What keeps a sales order from being changed or deleted (144 SalesOrderInfo): its settlement to a
+-- central transactor, a document lock with the description of its type.
+CREATE TABLE IF NOT EXISTS tdCentralTransactorBatchItems (OrderID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdSalesOrderLocks (OrderID integer PRIMARY KEY, LockType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOrderLockTypes (LockTypeID integer PRIMARY KEY, LockTypeDesc varchar(255));
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ConsumptionUnit varchar(50), ADD COLUMN IF NOT EXISTS CostCenter integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CostObjective integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS GetsCommission smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS HideCombinationPart smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsInternalPos smallint NOT NULL DEFAULT 0,
@@ -3728,6 +3733,10 @@ CREATE TABLE IF NOT EXISTS tdCouponNumbers (NumberID integer PRIMARY KEY, Coupon
 CREATE TABLE IF NOT EXISTS tdCouponNumberDetails (PosID integer PRIMARY KEY, NumberID integer, SourceType integer, SourceReference integer,
   AddedValue numeric(19,4) NOT NULL DEFAULT 0, UsedValue numeric(19,4) NOT NULL DEFAULT 0, CreationDate timestamp);
 UPDATE tdCoupons SET NumberFormat = 'GS-#####', StartNumber = 1, CouponValue = 20 WHERE CouponID = 9611;
+-- A ledger row's date and currency and its amounts in the internal currency, which a coupon number's
+-- totals are summed from (CouponNumberMethods).
+ALTER TABLE tdCouponNumberDetails ADD COLUMN IF NOT EXISTS PosDate timestamp, ADD COLUMN IF NOT EXISTS CurrUnit varchar(10),
+  ADD COLUMN IF NOT EXISTS AddedValueInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS UsedValueInternal numeric(19,4) NOT NULL DEFAULT 0;
 -- 153: reservations (headers of an address or order) with their positions, variants and the stock assigned to them.
 CREATE TABLE IF NOT EXISTS tdStockReservations (ReservationID integer PRIMARY KEY, ReservationNumber varchar(50), SavedMode integer NOT NULL DEFAULT 0,
   UserInitials varchar(50), AddressID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0, ShowReferenceID integer NOT NULL DEFAULT 0,
@@ -5231,6 +5240,9 @@ INSERT INTO tdPOSPointOfSaleCurrencies (PointOfSaleID, CurrUnit, ImpersonalAccou
 INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, Fincancials)
   VALUES (20, 'Kassenbeleg', 'KB', 'SalesInvoice', -1) ON CONFLICT (OrderType) DO NOTHING;
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS POSPointOfSaleID integer NOT NULL DEFAULT 0;
+-- A receipt's change date (the movements report's date) is set when the order is inserted; the save
+-- sets it itself only on an update.
+ALTER TABLE tdSalesOrders ALTER COLUMN ChangeDate SET DEFAULT LOCALTIMESTAMP;
 
 -- ---------------------------------------------------------------------------------------------
 -- 106 BusinessTasks.Accounting.DatevOnline: the transfer rows and technical log of the DATEV
@@ -6566,6 +6578,25 @@ ALTER TABLE tdDevices ADD COLUMN IF NOT EXISTS DeviceStateID integer DEFAULT 0, 
   ADD COLUMN IF NOT EXISTS SalesOrderContractID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS PurchaseDate timestamp,
   ADD COLUMN IF NOT EXISTS Guarantee smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS GuaranteeTimeMonth integer DEFAULT 0,
   ADD COLUMN IF NOT EXISTS ServiceIntervalDays integer DEFAULT 0;
+-- 034 CRM.Devices: the device service list (RptDevicesService) reads the devices with their
+-- product, customer and location (vwDevices) and the sales orders of each device (vwDeviceHistory:
+-- the order's device, which SalesOrderTools.gbSetDevice sets); T-SQL adds a number to a datetime
+-- as days (the next service date). The device dialog (BaseDevices) checks a new device's number
+-- and fills the customer's product fields (BaseUpdateDevice) before the generic save writes it.
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS DeviceID integer NOT NULL DEFAULT 0;
+CREATE VIEW vwDevices AS SELECT d.*, p.ProductNumber, p.Matchcode AS ProductMatchcode, c.CustomerNumber, ca.Matchcode AS CustomerMatchcode,
+  la.Matchcode AS LocationMatchcode FROM tdDevices d LEFT JOIN tdProducts p ON p.ProductID = d.ProductID LEFT JOIN tdCustomers c ON c.CustomerID = d.CustomerID
+  LEFT JOIN tdAddresses ca ON ca.AddressID = c.AddressID LEFT JOIN tdAddresses la ON la.AddressID = d.LocationAddressID;
+CREATE VIEW vwDeviceHistory AS SELECT DeviceID, 'SalesOrder' AS OrderType, OrderID AS SalesOrderID FROM tdSalesOrders WHERE DeviceID <> 0;
+CREATE FUNCTION wf_timestamp_add_days(timestamp, integer) RETURNS timestamp LANGUAGE sql IMMUTABLE AS $$ SELECT $1 + $2 * interval '1 day' $$;
+CREATE OPERATOR + (LEFTARG = timestamp, RIGHTARG = integer, FUNCTION = wf_timestamp_add_days);
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('DevicesService', 'dorrador.BusinessTasks.CRM.Devices', 'RptDevicesService', 'dorrador.BusinessTasks.CRM.Devices.RptDevicesService') ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('BaseDevices', 'Geräte', 'Devices', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('BaseDevices', 0, 1, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.BaseUpdateDevice', 'crm/devices/table.xml', 'tdDevices', 'DeviceID', 1, 1),
+  ('BaseDevices', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/devices/table.xml', 'tdDevices', 'DeviceID', 1, 1)
+  ON CONFLICT DO NOTHING;
 ALTER TABLE tdHiringTimes ADD COLUMN IF NOT EXISTS Price numeric(19,4) DEFAULT 0;
 ALTER TABLE tdHiringTimeTypes ADD COLUMN IF NOT EXISTS ProductID integer DEFAULT 0;
 ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS ContactGroup varchar(50), ADD COLUMN IF NOT EXISTS ContactTitle varchar(50),
