@@ -3456,11 +3456,6 @@ ALTER TABLE tdDivisions ADD COLUMN IF NOT EXISTS CostCenter integer NOT NULL DEF
 CREATE TABLE IF NOT EXISTS tdCustomerSalesOrderStates (CustomerID integer, OrderType integer, OrderState integer NOT NULL DEFAULT 0,
   InvoiceTo smallint NOT NULL DEFAULT 0, CentralTransactor smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdCentralTransactors (TransactorID integer PRIMARY KEY, TransactorCustomerID integer NOT NULL DEFAULT 0);
--- What keeps a sales order from being changed or deleted (144 SalesOrderInfo): its settlement to a
--- central transactor, a document lock with the description of its type.
-CREATE TABLE IF NOT EXISTS tdCentralTransactorBatchItems (OrderID integer PRIMARY KEY);
-CREATE TABLE IF NOT EXISTS tdSalesOrderLocks (OrderID integer PRIMARY KEY, LockType integer NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdSalesOrderLockTypes (LockTypeID integer PRIMARY KEY, LockTypeDesc varchar(255));
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ConsumptionUnit varchar(50), ADD COLUMN IF NOT EXISTS CostCenter integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CostObjective integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS GetsCommission smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS HideCombinationPart smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsInternalPos smallint NOT NULL DEFAULT 0,
@@ -3527,6 +3522,13 @@ ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS OrderNumber varchar(50), ADD 
   ADD COLUMN IF NOT EXISTS IsProspect smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS FinalInvoiceAllPos smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS UserName varchar(50),
   ADD COLUMN IF NOT EXISTS tmpXmlOrder text;
+-- What keeps a sales order from being changed (144 SalesOrderInfo, read before its customer is
+-- changed): the outside ERP's order, the final invoice journal, its settlement to a central
+-- transactor, a document lock with the description of its type.
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS SalesOrderERPID varchar(50), ADD COLUMN IF NOT EXISTS InvoiceJournal smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdCentralTransactorBatchItems (OrderID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdSalesOrderLocks (OrderID integer PRIMARY KEY, LockType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOrderLockTypes (LockTypeID integer PRIMARY KEY, LockTypeDesc varchar(255));
 ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS OrderPosIndex integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PosIndex integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS PosType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductNumber varchar(100), ADD COLUMN IF NOT EXISTS Name1 varchar(255),
   ADD COLUMN IF NOT EXISTS Name2 varchar(255), ADD COLUMN IF NOT EXISTS ProductGroup varchar(100), ADD COLUMN IF NOT EXISTS Unit varchar(50),

@@ -32,6 +32,10 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 
             foreach (SalesOrderPos oSalesOrderPos in oSalesOrder.Positions)
             {
+                // A new position gets its ID only after this event (144 SalesOrderMethodsT); its
+                // coupon rows are keyed by it, so it is drawn here (the save keeps it).
+                if (oSalesOrderPos.oMember.get_lProp("OrderPosID", 0) == 0 && (oSalesOrderPos.oMember.get_lProp("CouponNumberIDSales", 0) != 0 || oSalesOrderPos.oMember.get_lProp("CouponNumberID", 0) != 0))
+                    oSalesOrderPos.oMember.set_Prop("OrderPosID", RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderPos"));
                 int lCouponNumberIDSales = oSalesOrderPos.oMember.get_lProp("CouponNumberIDSales", 0);
                 if (lCouponNumberIDSales != 0)
                 {
