@@ -5805,8 +5805,9 @@ INSERT INTO tsTempPPSPlanning (EntryID, UserInitials, PPSOrderID, PPSOrderWorkpl
 -- values before a refresh, whether their work has started and the resource a time was confirmed
 -- on in advance (RefreshConfirmedTimes); the rows' catalog and planned duration and each
 -- resource's free seconds a day (RePlanWorkingTimeSlots); the PPS state whose quantity is
--- commissioned (state 2), the stock transfer that books them (movement type 20) and the commission batches with their positions and the PPS order
--- positions each serves (CreateNewCommissionBatch, CommissionBatchStockBooking).
+-- commissioned (state 2), the commission batches with their positions and the PPS order positions
+-- each serves (CreateNewCommissionBatch), the stock transfer that books them (movement type 20,
+-- CommissionBatchStockBooking).
 CREATE TABLE IF NOT EXISTS tdStatResourceWorkloads (ResourceID integer NOT NULL, Date timestamp NOT NULL, ResourceGroupID integer NOT NULL DEFAULT 0,
   AvailableAmount numeric(19,4) NOT NULL DEFAULT 0, PPSPlannedAmount numeric(19,4) NOT NULL DEFAULT 0, PlannedAmount numeric(19,4) NOT NULL DEFAULT 0,
   PPSUsedAmount numeric(19,4) NOT NULL DEFAULT 0, UsedAmount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ResourceID, Date));
