@@ -631,6 +631,7 @@ ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS DescriptionField varchar(100);
 ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS UniqueField varchar(100);
 ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS DBDefaultClause varchar(255);
 ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS Datasource integer NOT NULL DEFAULT 2;
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS ItemDescription varchar(255);
 CREATE TABLE tsBaseEdit (
   BaseEditName    varchar(100) PRIMARY KEY,
   BaseEditDesc    varchar(255),
@@ -956,6 +957,7 @@ ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS TaxKeyDesc varchar(100);
 CREATE TABLE IF NOT EXISTS tdCurrencies (CurrUnit varchar(10) PRIMARY KEY);
 ALTER TABLE tdCurrencies ADD COLUMN IF NOT EXISTS CurrDecimals integer NOT NULL DEFAULT 2;
 ALTER TABLE tdCurrencies ADD COLUMN IF NOT EXISTS CashRounding numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdCurrencies ADD COLUMN IF NOT EXISTS CurrDesc varchar(100);
 CREATE TABLE tdProductCustomers (
   CustomerID    integer,
   ProductID     integer,
@@ -4244,6 +4246,10 @@ INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Cat
   ('EntityHistoryReadCustomers', 'ClientID', 'Sitzung', 0, '*') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1706, 'Zuletzt gelesene Kunden', 'tsDataViewTemp.TempSubID') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1706, 'EntityHistoryReadCustomers') ON CONFLICT DO NOTHING;
+-- The fields the seeded views 1701-1706 show, as the data-view read selects them (049
+-- DataViewTools.gbSetDataViewFieldsAll, a SmartReport's data view): each all of its data view's ("*").
+INSERT INTO tsUserDataViewFieldUsage (UserDataViewID, DataViewName, FieldName) VALUES (1701, 'CurrentMonth', '*'), (1702, 'Documents', '*'),
+  (1703, 'ProductListTemp', '*'), (1704, 'EMail', '*'), (1705, 'EntitySearchHistory', '*'), (1706, 'EntityHistoryReadCustomers', '*') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 029 shopping cart: site type 29 (class 17) adds products to the visitor's cart (site 29), site

@@ -30,11 +30,16 @@ Public Class ClientInfoMethods
     ''' <summary>
     ''' The login's step after the licence: checks the user's password (UserPwd.gbCheckUserPwd) and
     ''' writes the user and the user's language (tsUsers.UserLanguage) into the client info; False
-    ''' with sErrMsg for a wrong or empty user or password.
+    ''' with sErrMsg for a wrong or empty user or password, or a user the user dialog deactivated
+    ''' (tsUsers.InActive).
     ''' </summary>
     Public Shared Function gbSetUser(ByVal oClientInfo As ClientInfo, ByVal sUser As String, ByVal sPwd As String, ByRef sErrMsg As String) As Boolean
         If sUser = "" OrElse Not UserPwd.gbCheckUserPwd(oClientInfo, sUser, sPwd) Then
             sErrMsg = "Benutzername oder Kennwort ist falsch."
+            Return False
+        End If
+        If DataMethods.gbDBExistsPQ(oClientInfo, "UserInitials", "tsUsers", "UserInitials=@User AND InActive<>0", New QueryParams("User", sUser), PublicEnums.wfEnumDataSources.wfDataSourceGlobal) Then
+            sErrMsg = "Der Benutzer ist deaktiviert."
             Return False
         End If
         Dim sLanguage As String = DataMethods.gsGetDBValuePQ(oClientInfo, "UserLanguage", "tsUsers", "UserInitials=@User", New QueryParams("User", sUser), "", PublicEnums.wfEnumDataSources.wfDataSourceGlobal)

@@ -17,7 +17,10 @@ namespace dorrador.Sys.FileObjects
         public static bool FolderExists(string sPath) => Directory.Exists(sPath);
         public static string GetFileName(string sPath) => Path.GetFileName(sPath);
         public static string GetDirectoryName(string sPath) => Path.GetDirectoryName(sPath);
-        public static Folder GetFolder(string sPath) => new Folder(new DirectoryInfo(sPath));
+        /// <summary>
+        /// The folder, or null where there is none (the callers skip or create a missing folder).
+        /// </summary>
+        public static Folder GetFolder(string sPath) => Directory.Exists(sPath) ? new Folder(new DirectoryInfo(sPath)) : null;
         public static Folder CreateFolder(string sPath) => new Folder(Directory.CreateDirectory(sPath));
 
         /// <summary>

@@ -1,0 +1,52 @@
+using dorrador.Sys.Data;
+using Xunit;
+using static TestSession;
+
+// 017's seeded data views printed by a SmartReport (071, ReportPrint.aspx): the data-view read
+// selects the fields the view uses (tsUserDataViewFieldUsage), here all of the search history's,
+// its computed description among them. Records of this test are numbered 3690001 on.
+public class DataViewReportTests : IClassFixture<AspSystemTests.WebApp>
+{
+    readonly AspSystemTests.WebApp moApp;
+
+    public DataViewReportTests(AspSystemTests.WebApp oApp)
+    {
+        moApp = oApp;
+    }
+
+    [Fact]
+    public void SearchHistoryViewIsPrintedWithItsFields()
+    {
+        var oClientInfo = goSession();
+        mDelete(oClientInfo);
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsEntitySearchHistory (SearchID, EntityName, UserName, SearchParams) VALUES " +
+            "(3690001, 'Customers', 'ADM', '<Values><Name1>Haller</Name1><City>Ulm</City></Values>'), (3690002, 'Products', 'ADM', '<Values><ProductNumber>P-77</ProductNumber></Values>')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, ReportName) VALUES (3690001, 'Suchen', 210, 297, 'Suchen369')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSmartReportSections (SectionID, ReportID, SectionDesc, SectionHeight, PosIndex, SectionType, ParentSectionID, DataSource, IsMainDataSource, GUID) VALUES " +
+            "(3690001, 3690001, 'Suchen', 0, 1, 5, 0, '1;1705', -1, 'sr-3690001'), (3690002, 3690001, 'Zeile', 6, 1, 7, 3690001, NULL, 0, 'sr-3690002')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldLeft, FieldWidth, FieldHeight, FieldDesc) VALUES " +
+            "(3690001, 3690002, 2, 0, 0, 40, 6, 'Bereich'), (3690002, 3690002, 2, 0, 50, 100, 6, 'Suche')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) VALUES " +
+            "(3690001, 'DataField', 'EntitySearchHistory_EntityName'), (3690002, 'DataField', 'EntitySearchHistory_SearchDesc')");
+        try
+        {
+            string sHtml = moApp.sRequest("system/reports/Main/ReportPrint.aspx?ClientID=" + ClientID + "&SmartReportID=3690001");
+            Assert.Contains(">Customers</div>", sHtml);
+            Assert.Contains(">Customers: Haller, Ulm</div>", sHtml);
+            Assert.Contains(">Products: P-77</div>", sHtml);
+        }
+        finally
+        {
+            mDelete(oClientInfo);
+        }
+    }
+
+    static void mDelete(ClientInfo oClientInfo)
+    {
+        DataMethods2.glDBDelete(oClientInfo, "tsEntitySearchHistory", "SearchID BETWEEN 3690001 AND 3690002");
+        DataMethods2.glDBDelete(oClientInfo, "tdSmartReportFieldProperties", "FieldID BETWEEN 3690001 AND 3690002");
+        DataMethods2.glDBDelete(oClientInfo, "tdSmartReportFields", "FieldID BETWEEN 3690001 AND 3690002");
+        DataMethods2.glDBDelete(oClientInfo, "tdSmartReportSections", "SectionID BETWEEN 3690001 AND 3690002");
+        DataMethods2.glDBDelete(oClientInfo, "tdSmartReports", "ReportID=3690001");
+    }
+}
