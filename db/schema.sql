@@ -4657,6 +4657,27 @@ FROM (SELECT 'Provider=SQLOLEDB;Data Source=pgsql:127.0.0.1;Initial Catalog=ente
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('TimerService', 'Timer', 1, 3, 3, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.ExchangeConnectorTimerService')
 ON CONFLICT DO NOTHING;
+-- What the sync reads of a task (its state and percentage) and writes of an address it takes in.
+ALTER TABLE tsTasks ADD COLUMN IF NOT EXISTS TaskState integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PercentComplete numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS AddressERPID integer;
+-- Its handlers: the save of an appointment and of a task (158 Appointment.glSave raises
+-- Appointment/Save, for a Task Task/Save), 121's task delete (RessourceTools/DelTask), the delete
+-- of an address; the save plug-ins of the address dialog and of the connection dialog (whose
+-- record the generic save writes first, table definition base/exchangeconnections/table.xml).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('Appointment', 'Save', 1, 89, 4, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.AppointmentSave'),
+  ('Appointment', 'Save', 2, 89, 4, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.AppointmentSave'),
+  ('Task', 'Save', 2, 89, 4, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.TaskSave'),
+  ('RessourceTools', 'DelTask', 2, 89, 4, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.TaskDelete'),
+  ('EntityDelete', 'Addresses', 2, 89, 4, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.AddressDelete')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES
+  ('ExchangeConnections', 'Exchange-Verbindungen', 'ExchangeConnections', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto, ChangeDateAuto) VALUES
+  ('ExchangeConnections', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/exchangeconnections/table.xml', 'tdExchangeConnections', 'ExchangeConnectionID', 1, 1, 0),
+  ('ExchangeConnections', 0, 2, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.ExchangeConnectorUpdate', NULL, NULL, NULL, 0, 0, 0),
+  ('BaseAddresses', 0, 2, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.AddressBaseUpdate', NULL, NULL, NULL, 0, 0, 0)
+ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 061 FrontendApp.AspFastChange: the price-list fast change runs as a server process; the

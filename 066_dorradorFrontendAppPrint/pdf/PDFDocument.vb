@@ -87,9 +87,14 @@ Public Class PDFDocument
         Return XPdfForm.FromStream(New System.IO.MemoryStream(abData))
     End Function
 
-    ''' <summary>The factur-x / ZUGFeRD invoice XML as an embedded file.</summary>
+    ''' <summary>
+    ''' The ZUGFeRD invoice XML as an embedded file, under the name its version gives it: ZUGFeRD 1.0
+    ''' (namespace urn:ferd:CrossIndustryDocument:invoice:1p0, which 145 writes for every profile
+    ''' lSchema) "ZUGFeRD-invoice.xml", factur-x / ZUGFeRD 2.1 "factur-x.xml".
+    ''' </summary>
     Public Sub AddZUGFeRDContent(sXML As String, lSchema As Integer)
-        moDoc.AddEmbeddedFile("factur-x.xml", New System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(sXML)))
+        Dim sName As String = If(sXML.Contains("urn:ferd:CrossIndustryDocument:invoice:1p0"), "ZUGFeRD-invoice.xml", "factur-x.xml")
+        moDoc.AddEmbeddedFile(sName, New System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(sXML)))
     End Sub
 
     ''' <summary>Reads a PDF; its pages become the pages of this document.</summary>

@@ -15,8 +15,6 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 {
    public class TaskMethods : SyncMethods
     {
-        private WellKnownFolderName mlFolder = WellKnownFolderName.Tasks;
-
         public TaskMethods(ClientInfo oClientInfo,  string msOwner,  bool bLogInfo,ExchangeService oExchangeService, string sExchangeFolderID, int lConnectionID, ExchangeVersion oEWSVersion)
         {
             moClientInfo = oClientInfo;
@@ -25,6 +23,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
             moExchangeService = oExchangeService;
             mlConnectionID = lConnectionID;
             moEWSVersion = oEWSVersion;
+            mlFolder = WellKnownFolderName.Tasks;
             moFolder = goGetConnectionFolder(oClientInfo, sExchangeFolderID);
         }
 

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using dorrador.Sys.Data;
+using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 
 namespace dorrador.BusinessTasks.Base.General
@@ -69,11 +70,19 @@ namespace dorrador.BusinessTasks.Base.General
 
         /// <summary>
         /// Inserts a new task or updates the loaded one, then books its resources anew. Returns
-        /// the TaskID, 0 on failure. The callers pass false for both flags.
+        /// the TaskID, 0 on failure. The callers pass false for both flags. The system events
+        /// "Appointment" (a Task: "Task") / "Save" go before and after it, with the TaskID (0 before
+        /// a new one is inserted) and this object; a before handler that cancels stops the save.
         /// </summary>
         public int glSave(ClientInfo oClientInfo, bool bCheckResources, bool bNotify)
         {
             moClientInfo = oClientInfo;
+            string sPublisher = this is Task ? "Task" : "Appointment", sMsg = "";
+            if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, sPublisher, "Save", oMember.get_lProp("TaskID", 0).ToString(), this, ref sMsg))
+            {
+                oClientInfo.oErrors.bAdd(0, sMsg);
+                return 0;
+            }
             int lTaskID = oMember.get_lProp("TaskID", 0);
             bool bNew = lTaskID == 0;
             if (bNew)
@@ -83,6 +92,11 @@ namespace dorrador.BusinessTasks.Base.General
             }
             int lPlanID = oMember.get_lProp("ResourcePlanningID", 0);
             if (lPlanID == 0 && AppointmentResources.Count > 0) oMember.set_Prop("ResourcePlanningID", lPlanID = lTaskID);
+
+            // The times of day are stored on day zero (1900-01-01), as a time alone goes into the timestamp column.
+            foreach (string sTime in new[] { "TaskTimeFrom", "TaskTimeTo" })
+                if (DataTypeFunctions.gbTime(oMember.get_sProp(sTime, ""), true))
+                    oMember.set_Prop(sTime, new DateTime(1900, 1, 1) + oMember.get_dtTimeProp(sTime).TimeOfDay);
 
             Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "*", "tsTasks", "TaskID=@TaskID", new QueryParams("TaskID", lTaskID));
             string sFields = "", sValues = "";
@@ -115,6 +129,7 @@ namespace dorrador.BusinessTasks.Base.General
                         "VALUES(@AllocationID,@ResourceID,@PlanID,@AllocFrom,@AllocTo,@AllocDesc)", oParams);
                 }
             }
+            SysEvents.gbRaiseAfterEventObject(oClientInfo, sPublisher, "Save", lTaskID.ToString(), this);
             return lTaskID;
         }
     }

@@ -6,8 +6,9 @@ namespace dorrador.Sys.FileObjects
 {
     /// <summary>
     /// Files and folders of the server's file system for the parts that read imports and write
-    /// exports, print and transfer files. Text files without a stated encoding are ANSI
-    /// (Windows-1252).
+    /// exports, print and transfer files. Text files are written and read as UTF-8 (written with
+    /// its byte-order mark, which the reader goes by), unless the method names another encoding
+    /// (ANSI: Windows-1252, Unicode: UTF-16).
     /// </summary>
     public class FileSystem
     {
@@ -101,7 +102,7 @@ namespace dorrador.Sys.FileObjects
 
     public class FileWriter : StreamWriter
     {
-        internal FileWriter(Stream oStream) : base(oStream, FileSystem.moAnsi) { }
+        internal FileWriter(Stream oStream) : base(oStream, Encoding.UTF8) { }
     }
 
     public class BinWriter : BinaryWriter

@@ -1,6 +1,8 @@
 // Stand-in for the Microsoft EWS managed client (Microsoft.Exchange.WebServices): only the members the
 // Exchange connector (089) calls. No Exchange server is reached: each mailbox (service URL plus login)
 // is kept in memory in this process; a save followed by a find, bind or sync returns what was saved.
+// A mailbox takes the password of its first login; a later login with another password is refused
+// as the server refuses it (401).
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -53,7 +55,17 @@ namespace Microsoft.Exchange.WebServices.Data
 				if (Url == null) throw new ServiceLocalException("The Url property on the ExchangeService object must be set.");
 				NetworkCredential oCred = Credentials == null ? null : Credentials.GetCredential(Url, "");
 				mTrace("EwsRequest", Url.ToString());
-				return Mailbox.goGet(Url.ToString().ToLowerInvariant() + "|" + (oCred == null ? "" : oCred.UserName.ToLowerInvariant()));
+				Mailbox oBox = Mailbox.goGet(Url.ToString().ToLowerInvariant() + "|" + (oCred == null ? "" : oCred.UserName.ToLowerInvariant()));
+				string sPassword = oCred == null ? "" : oCred.Password ?? "";
+				lock (oBox)
+				{
+					if (oBox.sPassword == null) oBox.sPassword = sPassword;
+					else if (oBox.sPassword != sPassword)
+						throw new ServiceRequestException("The request failed. The remote server returned an error: (401) Unauthorized.",
+							new WebException("The remote server returned an error: (401) Unauthorized.", null, WebExceptionStatus.ProtocolError,
+								(HttpWebResponse)System.Runtime.Serialization.FormatterServices.GetUninitializedObject(typeof(UnauthorizedResponse))));
+				}
+				return oBox;
 			}
 		}
 
@@ -124,6 +136,7 @@ namespace Microsoft.Exchange.WebServices.Data
 		internal readonly List<Folder> oFolders = new List<Folder>();
 		internal readonly List<ItemChange> oDeleted = new List<ItemChange>();
 		internal long lChangeNo;
+		internal string sPassword;
 
 		/// <summary>A new mailbox has the well-known folders below its root.</summary>
 		internal Mailbox()
@@ -162,6 +175,16 @@ namespace Microsoft.Exchange.WebServices.Data
 	public class ServiceRequestException : Exception
 	{
 		public ServiceRequestException(string message) : base(message) { }
+		public ServiceRequestException(string message, Exception innerException) : base(message, innerException) { }
+	}
+
+	/// <summary>The server's answer to a refused login, as the refusal's WebException carries it (made without a connection).</summary>
+	internal class UnauthorizedResponse : HttpWebResponse
+	{
+#pragma warning disable 618
+		private UnauthorizedResponse(System.Runtime.Serialization.SerializationInfo oInfo, System.Runtime.Serialization.StreamingContext oContext) : base(oInfo, oContext) { }
+#pragma warning restore 618
+		public override HttpStatusCode StatusCode => HttpStatusCode.Unauthorized;
 	}
 
 	public class ServiceResponseException : Exception

@@ -31,7 +31,9 @@ public class ZugferdInvoicePrintTests
             var oPDF = dorrador.FrontendApp.Print.ToolFunctions.goGetSalesOrderPDF(oClientInfo, lInvoiceID, 6601, 0);
             Assert.True(oPDF != null, oClientInfo.oErrors.sErrText());
             string sPDF = System.Text.Encoding.ASCII.GetString(oPDF.oPDFStream());
-            Assert.Contains("factur-x.xml", sPDF);
+            // ZUGFeRD 1.0 content goes by its own name, not by factur-x's.
+            Assert.Contains("ZUGFeRD-invoice.xml", sPDF);
+            Assert.DoesNotContain("factur-x.xml", sPDF);
             Assert.Contains("/EmbeddedFile", sPDF);
         }
         finally { GeneralProperties.gbSetGeneralProperty(oClientInfo, "ZUGFeRD_Embedding", 0); }
