@@ -80,7 +80,7 @@ namespace dorrador.BusinessTasks.Base.General
             string sPublisher = this is Task ? "Task" : "Appointment", sMsg = "";
             if (!SysEvents.gbRaiseBeforeEventObject(oClientInfo, sPublisher, "Save", oMember.get_lProp("TaskID", 0).ToString(), this, ref sMsg))
             {
-                oClientInfo.oErrors.bAdd(0, sMsg);
+                if (sMsg != "") oClientInfo.oErrors.bAdd(0, sMsg);
                 return 0;
             }
             int lTaskID = oMember.get_lProp("TaskID", 0);
