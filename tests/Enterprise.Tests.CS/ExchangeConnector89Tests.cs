@@ -69,7 +69,7 @@ public class ExchangeConnector89Tests : IClassFixture<AspSystemTests.WebApp>
 
             mRunTimer(oClientInfo);
 
-            var oExchangeTask = goMailbox("ex89task").FindItems(WellKnownFolderName.Tasks, null, new ItemView(10)).Cast<Task>().Single();
+            var oExchangeTask = goMailbox("ex89task").FindItems(WellKnownFolderName.Tasks, null, new ItemView(100)).Cast<Task>().Single(o => o.Subject == "Exchange Aufgabe 89");
             Assert.Equal("Exchange Aufgabe 89", oExchangeTask.Subject);
             Assert.Equal(TaskStatus.InProgress, oExchangeTask.Status);
             Assert.Equal(40, oExchangeTask.PercentComplete);
@@ -93,7 +93,7 @@ public class ExchangeConnector89Tests : IClassFixture<AspSystemTests.WebApp>
             Assert.True(dorrador.BusinessTasks.Resources.ToolFunctions.gbDelTask(oClientInfo, "8911"));
             Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "TdExchangePendingDeletes", "ExchangeConnectionID=8911 AND Entity='Task'"));
             mRunTimer(oClientInfo);
-            Assert.Empty(goMailbox("ex89task").FindItems(WellKnownFolderName.Tasks, null, new ItemView(10)));
+            Assert.DoesNotContain(goMailbox("ex89task").FindItems(WellKnownFolderName.Tasks, null, new ItemView(100)).Cast<Task>(), o => o.Subject.StartsWith("Exchange Aufgabe 89"));
         }
         finally { goTimerSession(); }
     }
@@ -115,8 +115,7 @@ public class ExchangeConnector89Tests : IClassFixture<AspSystemTests.WebApp>
             mRunTimer(oClientInfo);
 
             var oMailbox = goMailbox("ex89cal");
-            var oAppointment = oMailbox.FindItems(WellKnownFolderName.Calendar, null, new ItemView(10)).Cast<Appointment>().Single();
-            Assert.Equal("Termin 89", oAppointment.Subject);
+            var oAppointment = oMailbox.FindItems(WellKnownFolderName.Calendar, null, new ItemView(100)).Cast<Appointment>().Single(o => o.Subject == "Termin 89");
             oAppointment.Start = oClientInfo.oClientProperties.dtBookingDate.AddHours(14);
             oAppointment.End = oClientInfo.oClientProperties.dtBookingDate.AddHours(15.5);
             oAppointment.Update(ConflictResolutionMode.AlwaysOverwrite);
@@ -155,13 +154,14 @@ public class ExchangeConnector89Tests : IClassFixture<AspSystemTests.WebApp>
                 "(8911, 'ADR89A', 'Adresse 89 A', 'Ulm', 0, '2025-01-02'), (8912, 'ADR89B', 'Adresse 89 B', 'Ulm', 0, '2025-01-02')");
             DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAddressUserSettings (AddressID, UserInitials, IsMyFavorit) VALUES (8911, 'ADM', -1), (8912, 'ADM', -1)");
             mRunTimer(oClientInfo);
-            Assert.Equal(2, goMailbox("ex89adr").FindItems(WellKnownFolderName.Contacts, null, new ItemView(10)).Count());
+            Func<string[]> asContacts = () => goMailbox("ex89adr").FindItems(WellKnownFolderName.Contacts, null, new ItemView(100)).Select(o => ((Contact)o).DisplayName).Where(s => s.StartsWith("Adresse 89")).ToArray();
+            Assert.Equal(new[] { "Adresse 89 A", "Adresse 89 B" }, asContacts().OrderBy(s => s));
 
             string sMsg = "";
             Assert.True(EntitiesT.gbDeleteEntity(oClientInfo, "Addresses", 8911, ref sMsg), sMsg);
             Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "TdExchangePendingDeletes", "ExchangeConnectionID=8914 AND Entity='Address'"));
             mRunTimer(oClientInfo);
-            Assert.Equal("Adresse 89 B", goMailbox("ex89adr").FindItems(WellKnownFolderName.Contacts, null, new ItemView(10)).Cast<Contact>().Single().DisplayName);
+            Assert.Equal(new[] { "Adresse 89 B" }, asContacts());
 
             // The mailbox refuses a login with another password: nothing is sent, and the
             // connection is switched off as after the server's 401.
@@ -169,7 +169,7 @@ public class ExchangeConnector89Tests : IClassFixture<AspSystemTests.WebApp>
             DataMethods2.glDBExecute(oClientInfo, "UPDATE tdAddresses SET Name1='Adresse 89 C', ChangeDate=GETDATE() WHERE AddressID=8912");
             mRunTimer(oClientInfo);
             Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "InActive", "TdExchangeConnections", "ExchangeConnectionID=8914"));
-            Assert.Equal("Adresse 89 B", goMailbox("ex89adr").FindItems(WellKnownFolderName.Contacts, null, new ItemView(10)).Cast<Contact>().Single().DisplayName);
+            Assert.Equal(new[] { "Adresse 89 B" }, asContacts());
         }
         finally { goTimerSession(); }
     }
@@ -180,7 +180,7 @@ public class ExchangeConnector89Tests : IClassFixture<AspSystemTests.WebApp>
         var oClientInfo = goTimerSession();
         string sPage = "BaseEditMain.aspx?ClientID=" + ClientID + "&EditName=ExchangeConnections&PageIndex=0";
         Func<string, string, string> sValues = (sDesc, sAddresses) => Uri.EscapeDataString("<Values><txtConnectionDesc>" + sDesc + "</txtConnectionDesc>" +
-            "<txtMailaddress>dialog89@example.org</txtMailaddress><txtLoginname>dialog89</txtLoginname><cboOwnerUserInitial>ADM</cboOwnerUserInitial>" +
+            "<txtMailaddress>dialog89@example.org</txtMailaddress><txtLoginname>dialog89</txtLoginname><cboOwnerUserInitial>EX89</cboOwnerUserInitial>" +
             "<cboSyncDataType>Addresses</cboSyncDataType><cboSyncDirection>3</cboSyncDirection><cboAddressSyncFromDorrador>" + sAddresses + "</cboAddressSyncFromDorrador>" +
             "<chkInActive>0</chkInActive><txtDlgLoginPassword>Geheim 89</txtDlgLoginPassword></Values>");
         try

@@ -18,10 +18,11 @@ public class ExchangeConnectorTests
     public void TimerServiceSyncsAContactAndAnAppointmentToExchangeAndBack()
     {
         var oClientInfo = goSession("wf00000000-0000-0000-0000-000000000089");
-        foreach (string s in new[] { "DELETE FROM TdExchangeRecordItems WHERE ExchangeConnectionID IN (8901,8902)",
+        string[] asCleanUp = { "DELETE FROM TdExchangeRecordItems WHERE ExchangeConnectionID IN (8901,8902)",
             "DELETE FROM TdExchangeConnections WHERE ExchangeConnectionID IN (8901,8902)", "DELETE FROM tdAddresses WHERE AddressID=8901",
             "DELETE FROM tdAddressUserSettings WHERE AddressID=8901", "DELETE FROM tsTasks WHERE TaskID=8901",
-            "DELETE FROM tdResourceAllocation WHERE AllocationID=8901", "DELETE FROM tdResources WHERE ResourceID=8901" })
+            "DELETE FROM tdResourceAllocation WHERE AllocationID=8901", "DELETE FROM tdResources WHERE ResourceID=8901" };
+        foreach (string s in asCleanUp)
             DataMethods2.glDBExecute(oClientInfo, s);
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "ExchangeURL", sURL);
         foreach (string s in new[] {
@@ -38,27 +39,35 @@ public class ExchangeConnectorTests
             "VALUES (@TaskID, 'ADM', 'Exchange Termin', 'Agenda', @Day, @Day, '1900-01-01 10:00', '1900-01-01 11:00', 8901, 0, '2025-01-02')", oParams);
         string sMsg = "";
         const string sParams = "<Params><DBName>enterprise</DBName></Params>";
+        try
+        {
 
-        Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "TimerService", "Timer", sParams, ref sMsg));
+            Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "TimerService", "Timer", sParams, ref sMsg));
 
-        var oMailbox = new ExchangeService(ExchangeVersion.Exchange2013) { Url = new Uri(sURL), Credentials = new NetworkCredential("adm", "geheim") };
-        var oContact = oMailbox.FindItems(WellKnownFolderName.Contacts, null, new ItemView(100)).Cast<Contact>().Single(o => o.DisplayName == "Exchange Kunde");
-        Assert.Equal("040 123", oContact.PhoneNumbers[PhoneNumberKey.BusinessPhone]);
-        Assert.Equal("Hamburg", oContact.PhysicalAddresses[PhysicalAddressKey.Business].City);
-        var oAppointment = oMailbox.FindItems(WellKnownFolderName.Calendar, null, new ItemView(100)).Cast<Appointment>().Single();
-        Assert.Equal("Exchange Termin", oAppointment.Subject);
-        Assert.Equal(oClientInfo.oClientProperties.dtBookingDate, oAppointment.Start.Date);
+            var oMailbox = new ExchangeService(ExchangeVersion.Exchange2013) { Url = new Uri(sURL), Credentials = new NetworkCredential("adm", "geheim") };
+            var oContact = oMailbox.FindItems(WellKnownFolderName.Contacts, null, new ItemView(100)).Cast<Contact>().Single(o => o.DisplayName == "Exchange Kunde");
+            Assert.Equal("040 123", oContact.PhoneNumbers[PhoneNumberKey.BusinessPhone]);
+            Assert.Equal("Hamburg", oContact.PhysicalAddresses[PhysicalAddressKey.Business].City);
+            var oAppointment = oMailbox.FindItems(WellKnownFolderName.Calendar, null, new ItemView(100)).Cast<Appointment>().Single();
+            Assert.Equal("Exchange Termin", oAppointment.Subject);
+            Assert.Equal(oClientInfo.oClientProperties.dtBookingDate, oAppointment.Start.Date);
 
-        oContact.PhoneNumbers[PhoneNumberKey.BusinessPhone] = "040 999";
-        oContact.Update(ConflictResolutionMode.AlwaysOverwrite);
-        oAppointment.Subject = "Exchange Termin verschoben";
-        oAppointment.Location = "Raum 2";
-        oAppointment.Update(ConflictResolutionMode.AlwaysOverwrite);
+            oContact.PhoneNumbers[PhoneNumberKey.BusinessPhone] = "040 999";
+            oContact.Update(ConflictResolutionMode.AlwaysOverwrite);
+            oAppointment.Subject = "Exchange Termin verschoben";
+            oAppointment.Location = "Raum 2";
+            oAppointment.Update(ConflictResolutionMode.AlwaysOverwrite);
 
-        Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "TimerService", "Timer", sParams, ref sMsg));
+            Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "TimerService", "Timer", sParams, ref sMsg));
 
-        Assert.Equal("040 999", DataMethods.gsGetDBValue(oClientInfo, "PhoneNr", "tdAddresses", "AddressID=8901"));
-        Assert.Equal("Exchange Termin verschoben", DataMethods.gsGetDBValue(oClientInfo, "TaskDesc", "tsTasks", "TaskID=8901"));
-        Assert.Equal("Raum 2", DataMethods.gsGetDBValue(oClientInfo, "TaskLocation", "tsTasks", "TaskID=8901"));
+            Assert.Equal("040 999", DataMethods.gsGetDBValue(oClientInfo, "PhoneNr", "tdAddresses", "AddressID=8901"));
+            Assert.Equal("Exchange Termin verschoben", DataMethods.gsGetDBValue(oClientInfo, "TaskDesc", "tsTasks", "TaskID=8901"));
+            Assert.Equal("Raum 2", DataMethods.gsGetDBValue(oClientInfo, "TaskLocation", "tsTasks", "TaskID=8901"));
+        }
+        finally
+        {
+            foreach (string s in asCleanUp)
+                DataMethods2.glDBExecute(oClientInfo, s);
+        }
     }
 }
