@@ -1100,7 +1100,8 @@ ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS DBInActiveField varchar(100);
 ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp,
   ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS EUVATCheckID varchar(100);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierGroup varchar(50), ADD COLUMN IF NOT EXISTS CreationDate timestamp,
-  ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50),
+  ADD COLUMN IF NOT EXISTS EUVATCheckID varchar(100);
 -- 095: an address dialog saves the address (ForeignAddress, whose edit name says the role) and
 -- hands its ID on (sNewParentID) to the save of the role's own row; its contacts page (the page
 -- of AddressesContacts.asp in tsBaseEditPages) saves the address's contacts.
@@ -3201,6 +3202,13 @@ CREATE TABLE IF NOT EXISTS tdResourceCatalogAllocations (AllocationID integer PR
 CREATE TABLE IF NOT EXISTS tdWorkProcesses (WorkProcessID integer PRIMARY KEY, WorkCenterID integer NOT NULL DEFAULT 0, WorkProcessNumber varchar(50),
   Name1 varchar(100), Name2 varchar(100), WorkProcessGroup varchar(50));
 ALTER TABLE tdWorkProcesses ADD COLUMN IF NOT EXISTS WorkProcessNumber varchar(50);
+-- 052's copy of a work process (Functions.mlCopyWorkprocess): the copy names its source or is a
+-- template; it takes the source's costs and external production.
+ALTER TABLE tdWorkProcesses ADD COLUMN IF NOT EXISTS RefTemplateID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsTemplate smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdWorkProcessCosts (WorkProcessCostID integer PRIMARY KEY, WorkProcessID integer NOT NULL DEFAULT 0,
+  CostTypeID integer NOT NULL DEFAULT 0, CostValue numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdWorkProcessExternalProduction (WorkProcessID integer PRIMARY KEY, ProductID integer NOT NULL DEFAULT 0,
+  SupplierID integer NOT NULL DEFAULT 0);
 -- 052's work processes hold the resources they use (042's report lists them per resource)
 CREATE TABLE IF NOT EXISTS tdWorkProcessResources (WorkProcessID integer NOT NULL, ResourceID integer NOT NULL, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   ResourceGroupID integer NOT NULL DEFAULT 0);
@@ -6153,6 +6161,25 @@ CREATE TABLE IF NOT EXISTS tdProjectGroups (ProjectGroupName varchar(50) PRIMARY
 CREATE TABLE IF NOT EXISTS tdProjectStates (ProjectStateName varchar(50) PRIMARY KEY, ProjectStateDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdProjectOrderPos (ProjectID integer, OrderID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   Price numeric(19,4) NOT NULL DEFAULT 0);
+-- 104 UpdateCRMEvents, 105 BaseOpportunity and BaseProject: the dialogs of CRM events, sales
+-- opportunities and projects (page 0), each saved by the generic save (098 General) first, then by
+-- the plug-in: an event's memos, an opportunity's competitor prices (and a completed one's order),
+-- a project's attributes and order positions (and a completed one's opportunities and offers).
+ALTER TABLE tdCRMEvents ADD COLUMN IF NOT EXISTS CRMEventDescShort text, ADD COLUMN IF NOT EXISTS CRMEventDescLong text;
+INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdCRMEvents', 1) ON CONFLICT (TableName) DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdOpportunityCompetitors (OpportunityID integer, CompetitorID integer, CompetitorPrice numeric(19,4) NOT NULL DEFAULT 0,
+  GetOrder smallint NOT NULL DEFAULT 0, MemoText text, PRIMARY KEY (OpportunityID, CompetitorID));
+ALTER TABLE tdProjectOrderPos ADD COLUMN IF NOT EXISTS ProjectOrderPosID integer, ADD COLUMN IF NOT EXISTS IsCalculated smallint NOT NULL DEFAULT 0;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('CRMEvents', 'Veranstaltungen', 'CRMEvents', -1),
+  ('SalesOpportunities', 'Verkaufschancen', 'SalesOpportunities', -1), ('Projects', 'Projekte', 'Projects', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('CRMEvents', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/events/table.xml', 'tdCRMEvents', 'CRMEventID', 1, 1),
+  ('CRMEvents', 0, 2, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.UpdateCRMEvents', 'crm/events/table.xml', 'tdCRMEvents', 'CRMEventID', 1, 1),
+  ('SalesOpportunities', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/opportunities/table.xml', 'tdSalesOpportunities', 'OpportunityID', 1, 1),
+  ('SalesOpportunities', 0, 2, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.BaseOpportunity', 'crm/opportunities/table.xml', 'tdSalesOpportunities', 'OpportunityID', 1, 1),
+  ('Projects', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/projects/table.xml', 'tdProjects', 'ProjectID', 1, 1),
+  ('Projects', 0, 2, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.BaseProject', 'crm/projects/table.xml', 'tdProjects', 'ProjectID', 1, 1)
+ON CONFLICT DO NOTHING;
 -- Issue 26's CRM list data: customers 2600031/2600032 in sales district and tour 2601, the first
 -- in visit group 2601 (every 14 days); two opportunities lost for price, one for delivery time.
 INSERT INTO tdSalesDistricts VALUES (2601, 'Bezirk Nord') ON CONFLICT DO NOTHING;

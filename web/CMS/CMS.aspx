@@ -1,12 +1,14 @@
 <%@ Page Language="C#" EnableSessionState="True" %>
 <script runat="server">
-// A CMS page (the links of the CMS engine lead here): the session's client, the site and group
+// A CMS page (the links of the CMS engine lead here): the session's client (with the application's
+// path, under which the jobs find their table definitions), the site and group
 // asked for, the visitor's values kept in the session between requests, the posted form; the
 // engine (ASPCMSMain.gsGetPage) builds the page; the cache tokens of its links are filled in.
 void Page_Load(object sender, EventArgs e)
 {
     string sClientID = Request.QueryString["ClientID"];
     var oClientInfo = dorrador.Sys.Data.ClientLogin.goGetClientInfo(sClientID, Convert.ToString(Application["AppName"]));
+    oClientInfo.sAppPath = Convert.ToString(Application["AppPath"]);
     var oInfo = new dorrador.FrontendApp.CMS.ASPCMS.ASPCMSInfo { oClientInfo = oClientInfo, oRequest = Request, oResponse = Response,
         sLanguageInternal = oClientInfo.oClientProperties.sCurrentLanguage, sLanguage = Request.QueryString["Language"] ?? "" };
     if (Session["CMSInfos"] != null) oInfo.oCMSInfos = (dorrador.Sys.Tools.DynamicObject)Session["CMSInfos"];
