@@ -1,77 +1,93 @@
 using static TestSession;
-using System.IO;
-using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// 095 BusinessTasks.Base.Updates.Addresses: the address dialogs, run through their
-// tsBaseEditUpdates rows: ForeignAddress saves the address and hands its ID to the save of the
-// role's own row (customer, supplier ...), which checks the VAT id and the unique number.
-public class AddressSavesTests
+// 095 BusinessTasks.Base.Updates.Addresses: the address dialogs, saved through BaseEditMain.aspx
+// with the table definitions of web/ie50: ForeignAddress saves the address and hands its ID to the
+// save of the role's own row (customer, supplier ...), which checks the VAT id and the unique number.
+public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
 {
-    static string gsAppPath()
+    readonly AspSystemTests.WebApp moApp;
+
+    public AddressSavesTests(AspSystemTests.WebApp oApp)
     {
-        string sPath = Path.Combine(Path.GetTempPath(), "AddressSavesTests");
-        string sDir = Path.Combine(sPath, "ie50", "base", "addresses");
-        Directory.CreateDirectory(sDir);
-        File.WriteAllText(Path.Combine(sDir, "tableaddresses.xml"), "<Table><Name1><DBTYPE>0</DBTYPE><REQUIRED>1</REQUIRED></Name1>" +
-            "<City><DBTYPE>0</DBTYPE></City><Country><DBTYPE>0</DBTYPE></Country><EMail><DBTYPE>0</DBTYPE></EMail></Table>");
-        File.WriteAllText(Path.Combine(sDir, "tablecustomers.xml"), "<Table><CustomerNumber><DBTYPE>0</DBTYPE></CustomerNumber>" +
-            "<CustomerGroup><DBTYPE>0</DBTYPE></CustomerGroup><EUVATNumber><DBTYPE>0</DBTYPE></EUVATNumber><TaxEUCountry><DBTYPE>0</DBTYPE></TaxEUCountry></Table>");
-        File.WriteAllText(Path.Combine(sDir, "tablesuppliers.xml"), "<Table><SupplierNumber><DBTYPE>0</DBTYPE></SupplierNumber>" +
-            "<SupplierGroup><DBTYPE>0</DBTYPE></SupplierGroup></Table>");
-        return sPath;
+        moApp = oApp;
     }
 
-    static BaseUpdateInfo goSave(string sEdit, string sRecordID, string sOrig, string sValues)
+    string msSave(string sEdit, string sRecordID, string sOrig, string sValues, int lPage = 0)
     {
-        return new BaseUpdateInfo { sEditName = sEdit, sAppPath = gsAppPath(), sRecordID = sRecordID, sXmlOrigValues = sOrig,
-            sXmlNewValues = "<DlgParams>" + sValues + "</DlgParams>" };
+        return BaseEditPage.gsSave(moApp, sEdit, lPage, sRecordID, sOrig == "" ? "<DlgParams/>" : "<DlgParams>" + sOrig + "</DlgParams>", "<DlgParams>" + sValues + "</DlgParams>");
     }
 
+    // The role rows whose number field is like sLike, with their addresses.
+    static void mDeleteRoles(ClientInfo oClientInfo, string sTable, string sNumberField, string sLike)
+    {
+        string sWhere = sNumberField + " LIKE '" + sLike + "'";
+        DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "AddressID IN (SELECT AddressID FROM " + sTable + " WHERE " + sWhere + ")");
+        DataMethods2.glDBDelete(oClientInfo, sTable, sWhere);
+    }
+
+    // The record ID of a save the page accepted.
+    static string gsID(string sAnswer)
+    {
+        Assert.StartsWith("OK;", sAnswer);
+        return sAnswer.Substring(3);
+    }
+
+    // A new customer and a change of it are logged (098 ChangeLog, the page's last plug-in) with the
+    // fields of the page's template, when the entity's log type asks for values.
     [Fact]
-    public void CustomerDialogSavesAddressAndCustomerAndChecksTheVATId()
+    public void CustomerDialogSavesAddressAndCustomerChecksTheVATIdAndLogsTheChange()
     {
         var oClientInfo = goSession();
         Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdCustomers", "tsChangeLog");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "BaseCustomers_AutoCustomerNumber", 0);
-        DataMethods2.glDBDelete(oClientInfo, "tdCustomers", "CustomerNumber LIKE 'K27-%'");
-        DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "Name1 LIKE 'Kunde 27%'");
+        mDeleteRoles(oClientInfo, "tdCustomers", "CustomerNumber", "K27-%");
         DataMethods2.glDBDelete(oClientInfo, "tdTaxEUCountries", "CountryID IN ('DE','AT')");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTaxEUCountries (CountryID, CheckFormatVAT) VALUES ('DE', -1), ('AT', 0)");
+        DataMethods2.glDBDelete(oClientInfo, "tsChangeLogTables", "EntityID=1100");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsChangeLogTables (EntityID, LogType) VALUES (1100, 2)");
+        try
+        {
+            string sFirst = gsID(msSave("BaseCustomers", "", "", "<txtName1>Kunde 27 A</txtName1><txtCity>Köln</txtCity><txtCustomerNumber>K27-1</txtCustomerNumber>" +
+                "<cboCustomerGroup>Handel</cboCustomerGroup><txtEUVATNumber>DE 123 456 789</txtEUVATNumber><cboTaxEUCountry>DE</cboTaxEUCountry>"));
+            int lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + sFirst, 0);
+            Assert.Equal("Kunde 27 A", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdAddresses", "AddressID=" + lAddressID));
+            Assert.Equal("K27-1", DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + sFirst));
+            string sLog = "EntityID=1100 AND RecordID=" + sFirst;
+            int lLogID = DataMethods.glGetDBValue(oClientInfo, "LogID", "tsChangeLog", sLog + " AND ChangeType=0");
+            Assert.Equal("K27-1", DataMethods.gsGetDBValue(oClientInfo, "ValueNew", "tsChangeLogValues", "LogID=" + lLogID + " AND FieldName='CustomerNumber'"));
 
-        var oFirst = goSave("BaseCustomers", "", "", "<txtName1>Kunde 27 A</txtName1><txtCity>Köln</txtCity><txtCustomerNumber>K27-1</txtCustomerNumber>" +
-            "<txtEUVATNumber>DE 123 456 789</txtEUVATNumber><cboTaxEUCountry>DE</cboTaxEUCountry>");
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oFirst), oClientInfo.oErrors.sErrText());
-        int lAddressID = DataTypeFunctions.glCInt(oFirst.sNewParentID);
-        Assert.Equal(lAddressID, DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + oFirst.sNewRecordID, 0));
-        Assert.Equal("Kunde 27 A", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdAddresses", "AddressID=" + lAddressID));
-        Assert.Equal("K27-1", DataMethods.gsGetDBValue(oClientInfo, "CustomerNumber", "tdCustomers", "CustomerID=" + oFirst.sNewRecordID));
+            // Austria's ids are not checked for their layout.
+            string sSecond = gsID(msSave("BaseCustomers", "", "", "<txtName1>Kunde 27 B</txtName1><txtCustomerNumber>K27-2</txtCustomerNumber>" +
+                "<txtEUVATNumber>ATX</txtEUVATNumber><cboTaxEUCountry>AT</cboTaxEUCountry>"));
+            Assert.NotEqual(sFirst, sSecond);
 
-        // Austria's ids are not checked for their layout.
-        var oSecond = goSave("BaseCustomers", "", "", "<txtName1>Kunde 27 B</txtName1><txtCustomerNumber>K27-2</txtCustomerNumber>" +
-            "<txtEUVATNumber>ATX</txtEUVATNumber><cboTaxEUCountry>AT</cboTaxEUCountry>");
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oSecond), oClientInfo.oErrors.sErrText());
-        Assert.NotEqual(oFirst.sNewRecordID, oSecond.sNewRecordID);
+            // The edit of the first: its address changes, its customer row its group.
+            Assert.Equal("OK;" + sFirst, msSave("BaseCustomers", sFirst, "<txtName1>Kunde 27 A</txtName1><txtCity>Köln</txtCity><cboCustomerGroup>Handel</cboCustomerGroup>",
+                "<txtName1>Kunde 27 A</txtName1><txtCity>Bonn</txtCity><txtCustomerNumber>K27-1</txtCustomerNumber><cboCustomerGroup>Industrie</cboCustomerGroup>"));
+            Assert.Equal("Bonn", DataMethods.gsGetDBValue(oClientInfo, "City", "tdAddresses", "AddressID=" + lAddressID));
+            lLogID = DataMethods.glGetDBValue(oClientInfo, "LogID", "tsChangeLog", sLog + " AND ChangeType=1");
+            Assert.Equal("Handel", DataMethods.gsGetDBValue(oClientInfo, "ValueOld", "tsChangeLogValues", "LogID=" + lLogID + " AND FieldName='CustomerGroup'"));
+            Assert.Equal("Industrie", DataMethods.gsGetDBValue(oClientInfo, "ValueNew", "tsChangeLogValues", "LogID=" + lLogID + " AND FieldName='CustomerGroup'"));
 
-        // The edit of the first: its address changes, its customer row keeps its number.
-        var oEdit = goSave("BaseCustomers", oFirst.sNewRecordID, "<DlgParams><txtName1>Kunde 27 A</txtName1><txtCity>Köln</txtCity></DlgParams>",
-            "<txtName1>Kunde 27 A</txtName1><txtCity>Bonn</txtCity><txtCustomerNumber>K27-1</txtCustomerNumber>");
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oEdit), oClientInfo.oErrors.sErrText());
-        Assert.Equal("Bonn", DataMethods.gsGetDBValue(oClientInfo, "City", "tdAddresses", "AddressID=" + lAddressID));
-
-        oClientInfo.oErrors.bClear();
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("BaseCustomers", "", "", "<txtName1>Kunde 27 C</txtName1>" +
-            "<txtCustomerNumber>K27-3</txtCustomerNumber><txtEUVATNumber>DE12</txtEUVATNumber><cboTaxEUCountry>DE</cboTaxEUCountry>")));
-        Assert.Contains("EU USt.ID", oClientInfo.oErrors.sErrText());
-        Assert.False(DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "CustomerNumber='K27-3'"));
-
-        oClientInfo.oErrors.bClear();
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("BaseCustomers", "", "", "<txtCity>Trier</txtCity><txtCustomerNumber>K27-4</txtCustomerNumber>")));
-        Assert.Contains("Missing;Name1", oClientInfo.oErrors.sErrText());
-        Assert.False(DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "CustomerNumber='K27-4'"));
+            Assert.Contains("EU USt.ID", msSave("BaseCustomers", "", "", "<txtName1>Kunde 27 C</txtName1><txtCustomerNumber>K27-3</txtCustomerNumber>" +
+                "<txtEUVATNumber>DE12</txtEUVATNumber><cboTaxEUCountry>DE</cboTaxEUCountry>"));
+            Assert.False(DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "CustomerNumber='K27-3'"));
+            Assert.Equal("ERROR;Fehler beim Speichern (tdAddresses): Missing;Name1", msSave("BaseCustomers", "", "", "<txtCity>Trier</txtCity><txtCustomerNumber>K27-4</txtCustomerNumber>"));
+            Assert.False(DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdCustomers", "CustomerNumber='K27-4'"));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tsChangeLogValues", "LogID IN (SELECT LogID FROM tsChangeLog WHERE EntityID=1100 AND RecordID IN (SELECT CustomerID FROM tdCustomers WHERE CustomerNumber LIKE 'K27-%'))");
+            DataMethods2.glDBDelete(oClientInfo, "tsChangeLog", "EntityID=1100 AND RecordID IN (SELECT CustomerID FROM tdCustomers WHERE CustomerNumber LIKE 'K27-%')");
+            mDeleteRoles(oClientInfo, "tdCustomers", "CustomerNumber", "K27-%");
+            DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "Name1 LIKE 'Kunde 27%'");
+            DataMethods2.glDBDelete(oClientInfo, "tdTaxEUCountries", "CountryID IN ('DE','AT')");
+            DataMethods2.glDBDelete(oClientInfo, "tsChangeLogTables", "EntityID=1100");
+        }
     }
 
     [Fact]
@@ -80,88 +96,85 @@ public class AddressSavesTests
         var oClientInfo = goSession();
         Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdSuppliers");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "BaseAddresses_DontCheckEMail", 0);
-        DataMethods2.glDBDelete(oClientInfo, "tdSuppliers", "SupplierNumber LIKE 'L27-%'");
-        DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "Name1 LIKE 'Lieferant 27%'");
+        mDeleteRoles(oClientInfo, "tdSuppliers", "SupplierNumber", "L27-%");
 
         foreach (string sNo in new[] { "1", "2" })
         {
-            var oSave = goSave("BaseSuppliers", "", "", "<txtName1>Lieferant 27 " + sNo + "</txtName1><txtEMail>l" + sNo + "@example.org</txtEMail>" +
-                "<txtSupplierNumber>L27-" + sNo + "</txtSupplierNumber><txtSupplierGroup>Teile</txtSupplierGroup>");
-            Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oSave), oClientInfo.oErrors.sErrText());
-            Assert.Equal(oSave.sNewParentID, DataMethods.gsGetDBValue(oClientInfo, "AddressID", "tdSuppliers", "SupplierNumber='L27-" + sNo + "'"));
+            string sID = gsID(msSave("BaseSuppliers", "", "", "<txtName1>Lieferant 27 " + sNo + "</txtName1><txtEMail>l" + sNo + "@example.org</txtEMail>" +
+                "<txtSupplierNumber>L27-" + sNo + "</txtSupplierNumber><cboSupplierGroup>Teile</cboSupplierGroup>"));
+            Assert.Equal("L27-" + sNo, DataMethods.gsGetDBValue(oClientInfo, "SupplierNumber", "tdSuppliers", "SupplierID=" + sID));
+            Assert.Equal("Teile", DataMethods.gsGetDBValue(oClientInfo, "SupplierGroup", "tdSuppliers", "SupplierID=" + sID));
+            Assert.Equal("l" + sNo + "@example.org", DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdAddresses",
+                "AddressID=" + DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdSuppliers", "SupplierID=" + sID)));
         }
 
-        oClientInfo.oErrors.bClear();
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("BaseSuppliers", "", "", "<txtName1>Lieferant 27 3</txtName1><txtEMail>kein-at</txtEMail>" +
-            "<txtSupplierNumber>L27-3</txtSupplierNumber>")));
-        Assert.Contains("E-Mail", oClientInfo.oErrors.sErrText());
+        Assert.Contains("E-Mail", msSave("BaseSuppliers", "", "", "<txtName1>Lieferant 27 3</txtName1><txtEMail>kein-at</txtEMail><txtSupplierNumber>L27-3</txtSupplierNumber>"));
         Assert.False(DataMethods.gbDBExists(oClientInfo, "AddressID", "tdAddresses", "Name1='Lieferant 27 3'"));
+        mDeleteRoles(oClientInfo, "tdSuppliers", "SupplierNumber", "L27-%");
     }
 
-    // 098 ChangeLog, the customer page's last plug-in: a new customer and a change of it are
-    // logged with the fields of the page's template, when the entity's log type asks for values.
-    [Fact]
-    public void CustomerSaveWritesTheChangeLogOfItsFields()
-    {
-        var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdCustomers", "tsChangeLog");
-        GeneralProperties.gbSetGeneralProperty(oClientInfo, "BaseCustomers_AutoCustomerNumber", 0);
-        DataMethods2.glDBDelete(oClientInfo, "tdCustomers", "CustomerNumber LIKE 'K27-L%'");
-        DataMethods2.glDBDelete(oClientInfo, "tsChangeLogTables", "EntityID=1100");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsChangeLogTables (EntityID, LogType) VALUES (1100, 2)");
-
-        var oNew = goSave("BaseCustomers", "", "", "<txtName1>Kunde 27 L</txtName1><txtCustomerNumber>K27-L1</txtCustomerNumber><txtCustomerGroup>Handel</txtCustomerGroup>");
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oNew), oClientInfo.oErrors.sErrText());
-        string sLog = "EntityID=1100 AND RecordID=" + oNew.sNewRecordID;
-        Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "ChangeType", "tsChangeLog", sLog, 9));
-        int lLogID = DataMethods.glGetDBValue(oClientInfo, "LogID", "tsChangeLog", sLog);
-        Assert.Equal("K27-L1", DataMethods.gsGetDBValue(oClientInfo, "ValueNew", "tsChangeLogValues", "LogID=" + lLogID + " AND FieldName='CustomerNumber'"));
-
-        var oEdit = goSave("BaseCustomers", oNew.sNewRecordID, "<DlgParams><txtName1>Kunde 27 L</txtName1><txtCustomerNumber>K27-L1</txtCustomerNumber><txtCustomerGroup>Handel</txtCustomerGroup></DlgParams>",
-            "<txtName1>Kunde 27 L</txtName1><txtCustomerNumber>K27-L1</txtCustomerNumber><txtCustomerGroup>Industrie</txtCustomerGroup>");
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oEdit), oClientInfo.oErrors.sErrText());
-        lLogID = DataMethods.glGetDBValue(oClientInfo, "LogID", "tsChangeLog", sLog + " AND ChangeType=1");
-        Assert.Equal("Handel", DataMethods.gsGetDBValue(oClientInfo, "ValueOld", "tsChangeLogValues", "LogID=" + lLogID + " AND FieldName='CustomerGroup'"));
-        Assert.Equal("Industrie", DataMethods.gsGetDBValue(oClientInfo, "ValueNew", "tsChangeLogValues", "LogID=" + lLogID + " AND FieldName='CustomerGroup'"));
-        DataMethods2.glDBDelete(oClientInfo, "tsChangeLogTables", "EntityID=1100");
-    }
-
-    // The other roles' dialogs (095 Prospects, Representatives, Partners, CompetitorsMain,
-    // Employees): the address and the role's row with its number; a role without a name is
-    // refused by the address save, a prospect without a number by its own check.
+    // The other roles' dialogs (095 Prospects, Partners, CompetitorsMain, Employees): the address
+    // and the role's row with its number; a role without a name is refused by the address save, a
+    // prospect without a number by its own check.
     [Fact]
     public void RoleDialogsSaveAddressAndRoleRow()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdProspects", "tdRepresentatives", "tdPartners", "tdCompetitors", "tdEmployees", "tdResources");
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdProspects", "tdPartners", "tdCompetitors", "tdEmployees", "tdResources");
         var oRoles = new[] {
-            new[] { "BaseProspects", "base/addresses/tableprospects.xml", "tdProspects", "ProspectID", "ProspectNumber" },
-            new[] { "BaseRepresentatives", "base/addresses/tablerepresentatives.xml", "tdRepresentatives", "RepresentativeID", "RepresentativeNumber" },
-            new[] { "BasePartners", "crm/partner/partner/tablePartners.xml", "tdPartners", "PartnerID", "PartnerNumber" },
-            new[] { "BaseCompetitors", "base/addresses/tableCompetitors.xml", "tdCompetitors", "CompetitorID", "CompetitorNumber" },
-            new[] { "BaseEmployees", "base/addresses/tableEmployees.xml", "tdEmployees", "EmployeeID", "EmployeeNumber" } };
-        string sApp = gsAppPath();
+            new[] { "BaseProspects", "tdProspects", "ProspectID", "ProspectNumber" },
+            new[] { "BasePartners", "tdPartners", "PartnerID", "PartnerNumber" },
+            new[] { "BaseCompetitors", "tdCompetitors", "CompetitorID", "CompetitorNumber" },
+            new[] { "BaseEmployees", "tdEmployees", "EmployeeID", "EmployeeNumber" } };
         foreach (string[] oRole in oRoles)
         {
-            string sFile = Path.Combine(sApp, "ie50", oRole[1]);
-            Directory.CreateDirectory(Path.GetDirectoryName(sFile));
-            File.WriteAllText(sFile, "<Table><" + oRole[4] + "><DBTYPE>0</DBTYPE></" + oRole[4] + "></Table>");
-            DataMethods2.glDBDelete(oClientInfo, oRole[2], oRole[4] + " LIKE 'R27-%'");
+            mDeleteRoles(oClientInfo, oRole[1], oRole[3], "R27-%");
             foreach (string sNo in new[] { "1", "2" })
             {
-                var oSave = goSave(oRole[0], "", "", "<txtName1>" + oRole[0] + " 27 " + sNo + "</txtName1><txt" + oRole[4] + ">R27-" + sNo + "</txt" + oRole[4] + ">");
-                Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oSave), oRole[0] + ": " + oClientInfo.oErrors.sErrText());
-                Assert.Equal(oSave.sNewParentID, DataMethods.gsGetDBValue(oClientInfo, "AddressID", oRole[2], oRole[4] + "='R27-" + sNo + "'"));
-                Assert.Equal(oRole[0] + " 27 " + sNo, DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdAddresses", "AddressID=" + oSave.sNewParentID));
+                string sID = gsID(msSave(oRole[0], "", "", "<txtName1>" + oRole[0] + " 27 " + sNo + "</txtName1><txt" + oRole[3] + ">R27-" + sNo + "</txt" + oRole[3] + ">"));
+                Assert.Equal("R27-" + sNo, DataMethods.gsGetDBValue(oClientInfo, oRole[3], oRole[1], oRole[2] + "=" + sID));
+                Assert.Equal(oRole[0] + " 27 " + sNo, DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdAddresses",
+                    "AddressID=" + DataMethods.glGetDBValue(oClientInfo, "AddressID", oRole[1], oRole[2] + "=" + sID)));
             }
-            oClientInfo.oErrors.bClear();
-            Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave(oRole[0], "", "", "<txt" + oRole[4] + ">R27-3</txt" + oRole[4] + ">")), oRole[0]);
-            Assert.Contains("Missing;Name1", oClientInfo.oErrors.sErrText());
-            oClientInfo.oErrors.bClear();
+            Assert.Equal("ERROR;Fehler beim Speichern (tdAddresses): Missing;Name1", msSave(oRole[0], "", "", "<txt" + oRole[3] + ">R27-3</txt" + oRole[3] + ">"));
+            mDeleteRoles(oClientInfo, oRole[1], oRole[3], "R27-%");
         }
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("BaseProspects", "", "", "<txtName1>Ohne Nummer 27</txtName1>")));
-        Assert.Contains("Interessentennummer", oClientInfo.oErrors.sErrText());
-        oClientInfo.oErrors.bClear();
+        Assert.Contains("Interessentennummer", msSave("BaseProspects", "", "", "<txtName1>Ohne Nummer 27</txtName1>"));
+        DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "Name1='Ohne Nummer 27'");
+    }
+
+    // 046's recalculation after the representative's save (AspSalesTools CommissionBase, the page's
+    // last plug-in): a representative given a commission group takes the group's factor for his
+    // turnover (none yet: the tier from 0).
+    [Fact]
+    public void RepresentativeDialogGivesTheRepresentativeTheFactorOfHisCommissionGroup()
+    {
+        var oClientInfo = goSession();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdRepresentatives");
+        mDeleteRoles(oClientInfo, "tdRepresentatives", "RepresentativeNumber", "V35-%");
+        DataMethods2.glDBDelete(oClientInfo, "tdCommissionFactors", "CommissionGroup='G35'");
+        DataMethods2.glDBDelete(oClientInfo, "tdCommissionGroups", "CommissionGroupName='G35'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdCommissionGroups (CommissionGroupName, CommissionGroupDesc, CommissionFactorCalcType) VALUES ('G35', 'Gruppe 35', 1)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdCommissionFactors (CommissionGroup, Turnover, CommissionFactor) VALUES ('G35', 0, 1.5), ('G35', 1000, 2)");
+        try
+        {
+            foreach (string sNo in new[] { "1", "2" })
+            {
+                string sID = gsID(msSave("BaseRepresentatives", "", "", "<txtName1>Vertreter 35 " + sNo + "</txtName1><txtRepresentativeNumber>V35-" + sNo +
+                    "</txtRepresentativeNumber><cboCommissionGroup>G35</cboCommissionGroup>"));
+                Assert.Equal("G35", DataMethods.gsGetDBValue(oClientInfo, "CommissionGroup", "tdRepresentatives", "RepresentativeID=" + sID));
+                Assert.Equal(1.5m, DataMethods.gcGetDBValue(oClientInfo, "CommissionFactor", "tdRepresentatives", "RepresentativeID=" + sID));
+            }
+            Assert.Equal("ERROR;Fehler beim Speichern (tdAddresses): Missing;Name1", msSave("BaseRepresentatives", "", "",
+                "<txtRepresentativeNumber>V35-3</txtRepresentativeNumber><cboCommissionGroup>G35</cboCommissionGroup>"));
+            Assert.False(DataMethods.gbDBExists(oClientInfo, "RepresentativeID", "tdRepresentatives", "RepresentativeNumber='V35-3'"));
+        }
+        finally
+        {
+            mDeleteRoles(oClientInfo, "tdRepresentatives", "RepresentativeNumber", "V35-%");
+            DataMethods2.glDBDelete(oClientInfo, "tdCommissionFactors", "CommissionGroup='G35'");
+            DataMethods2.glDBDelete(oClientInfo, "tdCommissionGroups", "CommissionGroupName='G35'");
+        }
     }
 
     // 095 Contacts, the contacts page of a customer: new rows become contacts of the customer's
@@ -171,22 +184,14 @@ public class AddressSavesTests
     {
         var oClientInfo = goSession();
         Issue27IDs.mFromOwnRange(oClientInfo, "tdContacts");
-        File.WriteAllText(Path.Combine(gsAppPath(), "ie50", "base", "addresses", "tablecontactsAddr.xml"),
-            "<Table><ContactMatchcode><DBTYPE>0</DBTYPE></ContactMatchcode><ContactDepartment><DBTYPE>0</DBTYPE></ContactDepartment><EMail><DBTYPE>0</DBTYPE></EMail></Table>");
         DataMethods2.glDBDelete(oClientInfo, "tdContacts", "AddressID=12212");
-        var oSave = new BaseUpdateInfo { sEditName = "BaseCustomers", lPageIndex = 2, sAppPath = gsAppPath(), sRecordID = "12212", sXmlOrigValues = "<DlgParams/>",
-            sXmlNewValues = "<DlgParams><ContactMatchcode_R0>Schmidt, Anna</ContactMatchcode_R0><ContactDepartment_R0>Einkauf</ContactDepartment_R0>" +
-                "<ContactMatchcode_R1>Schmidt, Ben</ContactMatchcode_R1><EMail_R1>ben@example.org</EMail_R1></DlgParams>" };
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oSave), oClientInfo.oErrors.sErrText());
+        Assert.Equal("OK;12212", msSave("BaseCustomers", "12212", "", "<ContactMatchcode_R0>Schmidt, Anna</ContactMatchcode_R0><ContactDepartment_R0>Einkauf</ContactDepartment_R0>" +
+            "<ContactMatchcode_R1>Schmidt, Ben</ContactMatchcode_R1><EMail_R1>ben@example.org</EMail_R1>", 2));
         Assert.Equal("Einkauf", DataMethods.gsGetDBValue(oClientInfo, "Department", "tdContacts", "AddressID=12212 AND Matchcode='Schmidt, Anna'"));
         Assert.Equal("ben@example.org", DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdContacts", "AddressID=12212 AND Matchcode='Schmidt, Ben'"));
 
         string sContactID = DataMethods.gsGetDBValue(oClientInfo, "ContactID", "tdContacts", "AddressID=12212 AND Matchcode='Schmidt, Anna'");
-        oClientInfo.oErrors.bClear();
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, new BaseUpdateInfo { sEditName = "BaseCustomers", lPageIndex = 2, sAppPath = gsAppPath(), sRecordID = "12212",
-            sXmlOrigValues = "<DlgParams/>", sXmlNewValues = "<DlgParams><ContactID_R0>" + sContactID + "</ContactID_R0><ContactMatchcode_R0></ContactMatchcode_R0></DlgParams>" }));
-        Assert.Contains("Matchcode", oClientInfo.oErrors.sErrText());
-        oClientInfo.oErrors.bClear();
+        Assert.Contains("Matchcode", msSave("BaseCustomers", "12212", "", "<ContactID_R0>" + sContactID + "</ContactID_R0><ContactMatchcode_R0></ContactMatchcode_R0>", 2));
         DataMethods2.glDBDelete(oClientInfo, "tdContacts", "AddressID=12212");
     }
 
@@ -197,22 +202,14 @@ public class AddressSavesTests
     public void WebShopPageMakesCustomersShopCustomersAndTakesThemOut()
     {
         var oClientInfo = goSession();
-        string sFile = Path.Combine(gsAppPath(), "ie50", "base", "Webshop", "WebShopCustomers", "tableWebShopCustomers.xml");
-        Directory.CreateDirectory(Path.GetDirectoryName(sFile));
-        File.WriteAllText(sFile, "<Table><WebShopEMail><DBTYPE>0</DBTYPE><REQUIRED>1</REQUIRED></WebShopEMail></Table>");
         DataMethods2.glDBDelete(oClientInfo, "tdWebShopCustomers", "CustomerID IN (12211, 12212, 12213)");
-        BaseUpdateInfo Page(string sCustomer, string sOrig, string sValues) => new BaseUpdateInfo { sEditName = "BaseCustomers", lPageIndex = 1, sAppPath = gsAppPath(),
-            sRecordID = sCustomer, sXmlOrigValues = "<DlgParams>" + sOrig + "</DlgParams>", sXmlNewValues = "<DlgParams>" + sValues + "</DlgParams>" };
         foreach (string sCustomer in new[] { "12211", "12212" })
-            Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, Page(sCustomer, "<chkWebShopCustomerID>0</chkWebShopCustomerID>",
-                "<chkWebShopCustomerID>-1</chkWebShopCustomerID><txtWebShopEMail>k" + sCustomer + "@example.org</txtWebShopEMail>")), oClientInfo.oErrors.sErrText());
+            Assert.Equal("OK;" + sCustomer, msSave("BaseCustomers", sCustomer, "<chkWebShopCustomerID>0</chkWebShopCustomerID>",
+                "<chkWebShopCustomerID>-1</chkWebShopCustomerID><txtWebShopEMail>k" + sCustomer + "@example.org</txtWebShopEMail>", 1));
         Assert.Equal("k12212@example.org", DataMethods.gsGetDBValue(oClientInfo, "WebShopEMail", "tdWebShopCustomers", "CustomerID=12212 AND WebShopID=1"));
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, Page("12211", "<chkWebShopCustomerID>-1</chkWebShopCustomerID>", "<chkWebShopCustomerID>0</chkWebShopCustomerID>")));
+        Assert.Equal("OK;12211", msSave("BaseCustomers", "12211", "<chkWebShopCustomerID>-1</chkWebShopCustomerID>", "<chkWebShopCustomerID>0</chkWebShopCustomerID>", 1));
         Assert.False(DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdWebShopCustomers", "CustomerID=12211"));
-        oClientInfo.oErrors.bClear();
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, Page("12213", "<chkWebShopCustomerID>0</chkWebShopCustomerID>", "<chkWebShopCustomerID>-1</chkWebShopCustomerID>")));
-        Assert.Contains("Missing;WebShopEMail", oClientInfo.oErrors.sErrText());
-        oClientInfo.oErrors.bClear();
+        Assert.Contains("Missing;WebShopEMail", msSave("BaseCustomers", "12213", "<chkWebShopCustomerID>0</chkWebShopCustomerID>", "<chkWebShopCustomerID>-1</chkWebShopCustomerID>", 1));
         DataMethods2.glDBDelete(oClientInfo, "tdWebShopCustomers", "CustomerID IN (12211, 12212, 12213)");
     }
 }

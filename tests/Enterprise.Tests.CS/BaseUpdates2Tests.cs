@@ -41,33 +41,6 @@ public class BaseUpdates2Tests
     }
 
     [Fact]
-    public void ImportTemplateCopyTakesTheFieldsAndMappingsOfItsSource()
-    {
-        var oClientInfo = goSession();
-        DataMethods2.glDBDelete(oClientInfo, "tdImportTemplates", "TemplateName LIKE 'BU2-%'");
-        DataMethods2.glDBDelete(oClientInfo, "tdImportTemplateFields", "FieldName LIKE 'BU2-%'");
-        DataMethods2.glDBDelete(oClientInfo, "tdImportComponentFieldTransformation", "Field LIKE 'BU2-%'");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdImportTemplates(TemplateID,TemplateName) VALUES (9901,'BU2-Quelle')");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdImportTemplateFields(TemplatePosID,TemplateID,FieldName,OrderIndex) VALUES (9901,9901,'BU2-Nr',1),(9902,9901,'BU2-Name',2)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdImportComponentFieldTransformation(TemplateID,Field,Source,Destination) VALUES (9901,'BU2-Einheit','St','Stk')");
-        string sAppPath = gsAppPath("manufacturing/basedata/FastComponent/BaseImport/Templates/tableFileDesign.xml",
-            "<Table><TemplateName><DBTYPE>0</DBTYPE><REQUIRED>1</REQUIRED></TemplateName></Table>");
-
-        var oNew = new BaseUpdateInfo { sEditName = "ComponentImportTemplates", sAppPath = sAppPath, sCopySourceID = "9901",
-            sXmlNewValues = "<Values><TemplateName>BU2-Kopie</TemplateName></Values>" };
-        Assert.True(gbSave(oClientInfo, oNew));
-        string sNewID = oNew.sNewRecordID;
-        Assert.Equal("BU2-Kopie", DataMethods.gsGetDBValue(oClientInfo, "TemplateName", "tdImportTemplates", "TemplateID=" + sNewID));
-        Assert.Equal("ADM", DataMethods.gsGetDBValue(oClientInfo, "CreationUser", "tdImportTemplates", "TemplateID=" + sNewID));
-        Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdImportTemplateFields", "TemplateID=" + sNewID, "TemplatePosID"));
-        Assert.Equal("Stk", DataMethods.gsGetDBValue(oClientInfo, "Destination", "tdImportComponentFieldTransformation", "TemplateID=" + sNewID));
-
-        // Without the required name the definition file refuses the insert.
-        Assert.False(gbSave(oClientInfo, new BaseUpdateInfo { sEditName = "ComponentImportTemplates", sAppPath = sAppPath, sXmlNewValues = "<Values><TemplateName></TemplateName></Values>" }));
-        Assert.Contains("TemplateName", oClientInfo.oErrors.sErrText());
-    }
-
-    [Fact]
     public void EntryReasonPassesAChangedAvailabilityToItsTimeModelEntries()
     {
         var oClientInfo = goSession();

@@ -1,53 +1,83 @@
 using static TestSession;
-using System.IO;
-using dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// 100 BusinessTasks.Base.Updates.Products: the product dialog's page 0, run through its
-// tsBaseEditUpdates rows (ProductMain saves the product, then its prices and discounts).
-public class ProductSavesTests
+// 100 BusinessTasks.Base.Updates.Products: the product dialog, saved through BaseEditMain.aspx with
+// the table definitions of web/ie50 (page 0: ProductMain saves the product, then its prices and
+// discounts; page 2 its variants; page 3 its web shop data).
+public class ProductSavesTests : IClassFixture<AspSystemTests.WebApp>
 {
-    static string gsAppPath()
+    readonly AspSystemTests.WebApp moApp;
+
+    public ProductSavesTests(AspSystemTests.WebApp oApp)
     {
-        string sPath = Path.Combine(Path.GetTempPath(), "ProductSavesTests");
-        string sDir = Path.Combine(sPath, "ie50", "base", "products");
-        Directory.CreateDirectory(sDir);
-        File.WriteAllText(Path.Combine(sDir, "tableproducts.xml"), "<Table><ProductNumber><DBTYPE>0</DBTYPE><REQUIRED>1</REQUIRED></ProductNumber>" +
-            "<Name1><DBTYPE>0</DBTYPE></Name1><EANNumber><DBTYPE>0</DBTYPE></EANNumber><BaseUnit><DBTYPE>0</DBTYPE></BaseUnit><ProductGroup><DBTYPE>0</DBTYPE></ProductGroup></Table>");
-        return sPath;
+        moApp = oApp;
     }
 
-    static BaseUpdateInfo goSave(string sRecordID, string sOrig, string sValues)
+    string msSave(string sRecordID, string sOrig, string sValues, int lPage = 0, string sCopySourceID = "")
     {
-        return new BaseUpdateInfo { sEditName = "BaseProducts", sAppPath = gsAppPath(), sRecordID = sRecordID, sXmlOrigValues = sOrig == "" ? "<DlgParams/>" : sOrig,
-            sXmlNewValues = "<DlgParams>" + sValues + "</DlgParams>" };
+        return BaseEditPage.gsSave(moApp, "BaseProducts", lPage, sRecordID, "<DlgParams>" + sOrig + "</DlgParams>", "<DlgParams>" + sValues + "</DlgParams>", sCopySourceID);
     }
 
+    // The products whose number starts with sPrefix, with what the saves and copies hang on them.
+    static void mDeleteProducts(ClientInfo oClientInfo, string sPrefix)
+    {
+        string sProducts = "ProductID IN (SELECT ProductID FROM tdProducts WHERE ProductNumber LIKE '" + sPrefix + "%')";
+        foreach (string sTable in new[] { "tdProductSuppliers", "tdProductSupplierPrices", "tdProductCustomerPrices", "tdPriceListProducts", "tdProductStockInfo", "tdBudgetSalesProducts", "tdProductDesc" })
+            DataMethods2.glDBDelete(oClientInfo, sTable, sProducts);
+        DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductNumber LIKE '" + sPrefix + "%'");
+    }
+
+    static string gsID(string sAnswer)
+    {
+        Assert.StartsWith("OK;", sAnswer);
+        return sAnswer.Substring(3);
+    }
+
+    // A product saved as the copy of another (txtOrigProductID) takes the source's suppliers with
+    // their prices, its sales prices, price list rows, stock info and budgets under its own keys;
+    // the source keeps its own.
     [Fact]
-    public void ProductDialogSavesNewProductsAndRefusesATakenOrMissingNumber()
+    public void ProductDialogSavesNewAndCopiedProductsAndRefusesATakenOrMissingNumber()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdProducts");
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdProducts", "tdProductSupplierPrices", "tdProductCustomerPrices", "tdPriceListProducts", "tdProductCustomerDiscounts");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", 0);
-        DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductNumber LIKE 'P27-%'");
+        mDeleteProducts(oClientInfo, "P27-");
+        mDeleteProducts(oClientInfo, "P27C-");
 
-        var oFirst = goSave("", "", "<txtProductNumber>P27-1</txtProductNumber><txtName1>Schraube</txtName1><cboBaseUnit>Stk</cboBaseUnit>");
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oFirst), oClientInfo.oErrors.sErrText());
-        Assert.Equal("Schraube", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=" + oFirst.sNewRecordID));
-        var oSecond = goSave("", "", "<txtProductNumber>P27-2</txtProductNumber><txtName1>Mutter</txtName1><cboBaseUnit>Stk</cboBaseUnit>");
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oSecond), oClientInfo.oErrors.sErrText());
-        Assert.NotEqual(oFirst.sNewRecordID, oSecond.sNewRecordID);
+        string sFirst = gsID(msSave("", "", "<txtProductNumber>P27-1</txtProductNumber><txtName1>Schraube</txtName1><cboBaseUnit>Stk</cboBaseUnit><cboProductType>8</cboProductType>"));
+        Assert.Equal("Schraube", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=" + sFirst));
+        Assert.Equal(8, DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts", "ProductID=" + sFirst));
+        string sSecond = gsID(msSave("", "", "<txtProductNumber>P27-2</txtProductNumber><txtName1>Mutter</txtName1><cboBaseUnit>Stk</cboBaseUnit>"));
+        Assert.NotEqual(sFirst, sSecond);
 
-        oClientInfo.oErrors.bClear();
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("", "", "<txtProductNumber>P27-1</txtProductNumber><txtName1>Doppelt</txtName1>")));
-        Assert.Contains("P27-1", oClientInfo.oErrors.sErrText());
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, RevenueBase) VALUES (2700501, 'P27C-1', 'Winkel', 'Stk', 5)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductSuppliers (ProductID, SupplierID, Price) VALUES (2700501, 2700590, 4)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductSupplierPrices (PriceID, SupplierID, ProductID, Quantity, Price) VALUES (2700501, 2700590, 2700501, 10, 3.5)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductCustomerPrices (PriceID, CustomerID, ProductID, Quantity, Price) VALUES (2700501, 2700591, 2700501, 1, 8.5)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPriceListProducts (PriceListID, ProductID, Quantity, Price, PriceID) VALUES (2700580, 2700501, 1, 9.9, 2700501)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductStockInfo (ProductID, DivisionNr, VariantID, CalcPurchasePrice, MainWarehouse) VALUES (2700501, 0, 0, 5, 1)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdBudgetSalesProducts (ProductID, DivisionNr, SalesPeriod, QuantityBudget) VALUES (2700501, 0, 202701, 100)");
+        string sCopy = gsID(msSave("", "", "<txtProductNumber>P27C-2</txtProductNumber><txtName1>Winkel Kopie</txtName1><cboBaseUnit>Stk</cboBaseUnit><cboRevenueBase>5</cboRevenueBase>" +
+            "<txtOrigProductID>2700501</txtOrigProductID>", 0, "2700501"));
+        string sNew = "ProductID=" + sCopy;
+        Assert.Equal(4m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdProductSuppliers", sNew + " AND SupplierID=2700590"));
+        Assert.Equal(3.5m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdProductSupplierPrices", sNew + " AND Quantity=10"));
+        Assert.NotEqual(2700501, DataMethods.glGetDBValue(oClientInfo, "PriceID", "tdProductSupplierPrices", sNew));
+        Assert.Equal(8.5m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdProductCustomerPrices", sNew + " AND CustomerID=2700591"));
+        Assert.Equal(9.9m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdPriceListProducts", sNew + " AND PriceListID=2700580"));
+        Assert.Equal(5m, DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", sNew + " AND DivisionNr=0"));
+        Assert.Equal(5m, DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProducts", sNew));
+        Assert.Equal(100m, DataMethods.gcGetDBValue(oClientInfo, "QuantityBudget", "tdBudgetSalesProducts", sNew));
+        Assert.Equal(1, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdProductSupplierPrices", "ProductID=2700501"));
+
+        Assert.Contains("P27-1", msSave("", "", "<txtProductNumber>P27-1</txtProductNumber><txtName1>Doppelt</txtName1>"));
         Assert.False(DataMethods.gbDBExists(oClientInfo, "ProductID", "tdProducts", "Name1='Doppelt'"));
-
-        oClientInfo.oErrors.bClear();
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("", "", "<txtName1>Ohne Nummer</txtName1>")));
-        Assert.Contains("Missing;ProductNumber", oClientInfo.oErrors.sErrText());
+        Assert.Equal("ERROR;Fehler beim Speichern (tdProducts): Missing;ProductNumber", msSave("", "", "<txtName1>Ohne Nummer</txtName1>"));
+        mDeleteProducts(oClientInfo, "P27-");
+        mDeleteProducts(oClientInfo, "P27C-");
     }
 
     // With CheckEAN, an EAN number is given once: the product page (ProductMain) refuses one that
@@ -58,27 +88,24 @@ public class ProductSavesTests
         var oClientInfo = goSession();
         Issue27IDs.mFromOwnRange(oClientInfo, "tdProducts");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", -1);
-        DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductNumber LIKE 'P27-E%'");
+        mDeleteProducts(oClientInfo, "P27-E");
         DataMethods2.glDBDelete(oClientInfo, "tdProductVariants", "VariantID=2700001");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductVariants (VariantID, ProductID, VariantDesc, EANNumber) VALUES (2700001, 9561, 'rot/S', '4000000027009')");
+        try
+        {
+            foreach (string sNo in new[] { "1", "2" })
+                gsID(msSave("", "", "<txtProductNumber>P27-E" + sNo + "</txtProductNumber><txtEANNumber>400000002700" + sNo + "</txtEANNumber>"));
+            Assert.Contains("(Varianten)", msSave("", "", "<txtProductNumber>P27-E3</txtProductNumber><txtEANNumber>4000000027009</txtEANNumber>"));
 
-        foreach (string sNo in new[] { "1", "2" })
-            Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("", "", "<txtProductNumber>P27-E" + sNo + "</txtProductNumber><txtEANNumber>400000002700" + sNo + "</txtEANNumber>")),
-                oClientInfo.oErrors.sErrText());
-        oClientInfo.oErrors.bClear();
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("", "", "<txtProductNumber>P27-E3</txtProductNumber><txtEANNumber>4000000027009</txtEANNumber>")));
-        Assert.Contains("(Varianten)", oClientInfo.oErrors.sErrText());
-
-        oClientInfo.oErrors.bClear();
-        var oVariant = new BaseUpdateInfo { sEditName = "BaseProducts", lPageIndex = 2, sRecordID = "2700001", sXmlOrigValues = "<DlgParams/>",
-            sXmlNewValues = "<DlgParams><txtProductID>9561</txtProductID><txtEANNumber>4000000027001</txtEANNumber></DlgParams>" };
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, oVariant));
-        Assert.Contains("4000000027001", oClientInfo.oErrors.sErrText());
-        oClientInfo.oErrors.bClear();
-        oVariant.sXmlNewValues = "<DlgParams><txtProductID>9561</txtProductID><txtEANNumber>4000000027009</txtEANNumber></DlgParams>";
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oVariant), oClientInfo.oErrors.sErrText());
-        GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", 0);
-        DataMethods2.glDBDelete(oClientInfo, "tdProductVariants", "VariantID=2700001");
+            Assert.Contains("4000000027001", msSave("2700001", "", "<txtProductID>9561</txtProductID><txtEANNumber>4000000027001</txtEANNumber>", 2));
+            Assert.Equal("OK;2700001", msSave("2700001", "", "<txtProductID>9561</txtProductID><txtEANNumber>4000000027009</txtEANNumber>", 2));
+        }
+        finally
+        {
+            GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", 0);
+            DataMethods2.glDBDelete(oClientInfo, "tdProductVariants", "VariantID=2700001");
+            mDeleteProducts(oClientInfo, "P27-E");
+        }
     }
 
     // 097 WebShopProducts and WebShopDocuments, the product dialog's web shop page: a ticked product goes into the shop
@@ -88,38 +115,28 @@ public class ProductSavesTests
     public void WebShopPagePutsProductsIntoTheShopWithAFreeDirectName()
     {
         var oClientInfo = goSession();
-        string sFile = Path.Combine(gsAppPath(), "ie50", "base", "Webshop", "WebShopProducts", "tableWebShopProducts.xml");
-        Directory.CreateDirectory(Path.GetDirectoryName(sFile));
-        File.WriteAllText(sFile, "<Table><DirectCallName><DBTYPE>0</DBTYPE></DirectCallName></Table>");
         DataMethods2.glDBDelete(oClientInfo, "tdWebShopProductDesc", "ProductID IN (2700001, 2700002)");
         DataMethods2.glDBDelete(oClientInfo, "tdWebShopProducts", "ProductID IN (2700001, 2700002)");
-        BaseUpdateInfo Page(string sProduct, string sOrig, string sValues) => new BaseUpdateInfo { sEditName = "BaseProducts", lPageIndex = 3, sAppPath = gsAppPath(),
-            sRecordID = sProduct, sXmlOrigValues = "<DlgParams>" + sOrig + "</DlgParams>", sXmlNewValues = "<DlgParams>" + sValues + "</DlgParams>" };
         foreach (string sProduct in new[] { "2700001", "2700002" })
-            Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, Page(sProduct, "", "<chkWebShopProductID>-1</chkWebShopProductID>" +
-                "<txtDirectCallName>artikel-" + sProduct + "</txtDirectCallName><txtWebDescription>Artikel " + sProduct + "</txtWebDescription>")), oClientInfo.oErrors.sErrText());
+            Assert.Equal("OK;" + sProduct, msSave(sProduct, "", "<chkWebShopProductID>-1</chkWebShopProductID>" +
+                "<txtDirectCallName>artikel-" + sProduct + "</txtDirectCallName><txtWebDescription>Artikel " + sProduct + "</txtWebDescription>", 3));
         Assert.Equal("artikel-2700002", DataMethods.gsGetDBValue(oClientInfo, "DirectCallName", "tdWebShopProducts", "ProductID=2700002"));
         Assert.Equal("Artikel 2700001", DataMethods.gsGetDBValue(oClientInfo, "WebDescription", "tdWebShopProductDesc", "ProductID=2700001 AND Language='D'"));
 
         // Its documents page (WebShopDocuments) lists the shop's pictures; one only goes to eBay.
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, Page("2700002", "<chkWebShopProductID>-1</chkWebShopProductID>", "<chkWebShopProductID>-1</chkWebShopProductID>" +
+        Assert.Equal("OK;2700002", msSave("2700002", "<chkWebShopProductID>-1</chkWebShopProductID>", "<chkWebShopProductID>-1</chkWebShopProductID>" +
             "<txtXmlMasterPage2><DlgParams><Doc><ID>2700001</ID><cboMaster>1</cboMaster><cboebay>1</cboebay></Doc><Doc><ID>2700002</ID><cboDetail>1</cboDetail><cboebay>1</cboebay></Doc>" +
-            "</DlgParams></txtXmlMasterPage2>")), oClientInfo.oErrors.sErrText());
+            "</DlgParams></txtXmlMasterPage2>", 3));
         Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdWebShopProductDocuments", "ProductID=2700002 AND WebShopID=1"));
         Assert.Equal(1, DataMethods.glGetDBValue(oClientInfo, "SUM(ebay)", "tdWebShopProductDocuments", "ProductID=2700002"));
         Assert.Equal(1, DataMethods.glGetDBValue(oClientInfo, "Detail", "tdWebShopProductDocuments", "ProductID=2700002 AND DocumentID=2700002"));
 
-        oClientInfo.oErrors.bClear();
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, Page("2700002", "<chkWebShopProductID>-1</chkWebShopProductID>",
-            "<chkWebShopProductID>-1</chkWebShopProductID><txtDirectCallName>artikel-2700001</txtDirectCallName>")));
-        Assert.Contains("artikel-2700001", oClientInfo.oErrors.sErrText());
-        oClientInfo.oErrors.bClear();
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, Page("2700002", "<chkWebShopProductID>-1</chkWebShopProductID>",
-            "<chkWebShopProductID>-1</chkWebShopProductID><txtDirectCallName>Artikel 2</txtDirectCallName>")));
-        Assert.Contains("Direktnamen", oClientInfo.oErrors.sErrText());
-        oClientInfo.oErrors.bClear();
+        Assert.Contains("artikel-2700001", msSave("2700002", "<chkWebShopProductID>-1</chkWebShopProductID>",
+            "<chkWebShopProductID>-1</chkWebShopProductID><txtDirectCallName>artikel-2700001</txtDirectCallName>", 3));
+        Assert.Contains("Direktnamen", msSave("2700002", "<chkWebShopProductID>-1</chkWebShopProductID>",
+            "<chkWebShopProductID>-1</chkWebShopProductID><txtDirectCallName>Artikel 2</txtDirectCallName>", 3));
 
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, Page("2700001", "<chkWebShopProductID>-1</chkWebShopProductID>", "<chkWebShopProductID>0</chkWebShopProductID>")));
+        Assert.Equal("OK;2700001", msSave("2700001", "<chkWebShopProductID>-1</chkWebShopProductID>", "<chkWebShopProductID>0</chkWebShopProductID>", 3));
         Assert.False(DataMethods.gbDBExists(oClientInfo, "ProductID", "tdWebShopProducts", "ProductID=2700001"));
         DataMethods2.glDBDelete(oClientInfo, "tdWebShopProductDocuments", "ProductID IN (2700001, 2700002)");
         DataMethods2.glDBDelete(oClientInfo, "tdWebShopProductDesc", "ProductID IN (2700001, 2700002)");

@@ -43,10 +43,7 @@ public class QuickWinsTests
     public void EmployeeSaveWritesTheRecordAndTheResourceTimeModel()
     {
         var oClientInfo = goSession();
-        string sAppPath = Path.Combine(Path.GetTempPath(), "QuickWinsTests");
-        Directory.CreateDirectory(Path.Combine(sAppPath, "ie50", "base", "addresses"));
-        File.WriteAllText(Path.Combine(sAppPath, "ie50", "base", "addresses", "tableEmployees.xml"),
-            "<Table><EmployeeNumber><DBTYPE>0</DBTYPE></EmployeeNumber></Table>");
+        string sAppPath = Path.GetFullPath(Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web"));
         DataMethods2.glDBUpdate(oClientInfo, "tdResources", "TimeModelID=1", "ResourceID=9341");
         var oUpdate = new BaseUpdateInfo { sRecordID = "9341", sAppPath = sAppPath,
             sXmlOrigValues = "<Values><txtEmployeeNumber>041</txtEmployeeNumber></Values>",

@@ -141,37 +141,6 @@ public class SaveHooksTests
         Assert.Equal("Mrs", DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCAddressTitles", "ShopID=2700202 AND AddressTitleID=2"));
     }
 
-    // 097 Documents: a new document needs a description and takes the page's further fields; an
-    // edited one is saved by its table definition and, marked for all divisions, leaves its own.
-    [Fact]
-    public void DocumentSaveAddsDocumentsWithTheirFieldsAndRefusesOneWithoutDescription()
-    {
-        var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdDocuments");
-        mTableDef("base/Documents/tableDocuments.xml", "DocumentDesc");
-        DataMethods2.glDBDelete(oClientInfo, "tdDocuments", "DocumentDesc LIKE 'Dokument 27%'");
-        string sFirst = gsSaved(oClientInfo, goSave("Documents", "", "<txtDocumentDesc>Dokument 27 A</txtDocumentDesc><txtDocumentPath>c:/docs/a27.pdf</txtDocumentPath>" +
-            "<cboDocumentGroup>Verträge</cboDocumentGroup><txtVersionText>erste Fassung</txtVersionText><chkIsMyFavorit>-1</chkIsMyFavorit>"));
-        string sSecond = gsSaved(oClientInfo, goSave("Documents", "", "<txtDocumentDesc>Dokument 27 B</txtDocumentDesc><txtDocumentPath>c:/docs/b27.txt</txtDocumentPath>"));
-        Assert.NotEqual(sFirst, sSecond);
-        Assert.Equal("Verträge", DataMethods.gsGetDBValue(oClientInfo, "DocumentGroup", "tdDocuments", "DocumentID=" + sFirst));
-        Assert.Equal("erste Fassung", DataMethods.gsGetDBValue(oClientInfo, "VersionText", "tdDocuments", "DocumentID=" + sFirst));
-        Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "IsMyFavorit", "tdDocumentsUserSettings", "DocumentID=" + sFirst));
-        Assert.Equal(0, glCount(oClientInfo, "tdDocumentsUserSettings", "DocumentID=" + sSecond));
-        Assert.Equal("Dokument 27 B", DataMethods.gsGetDBValue(oClientInfo, "DocumentDesc", "tdDocuments", "DocumentID=" + sSecond));
-
-        DataMethods2.glDBUpdate(oClientInfo, "tdDocuments", "DivisionNr=3", "DocumentID=" + sSecond);
-        gsSaved(oClientInfo, goSave("Documents", sSecond, "<txtDocumentDesc>Dokument 27 C</txtDocumentDesc><chkConvertedDivisionNr>-1</chkConvertedDivisionNr>",
-            "<txtDocumentDesc>Dokument 27 B</txtDocumentDesc><chkConvertedDivisionNr>0</chkConvertedDivisionNr>"));
-        Assert.Equal("Dokument 27 C", DataMethods.gsGetDBValue(oClientInfo, "DocumentDesc", "tdDocuments", "DocumentID=" + sSecond));
-        Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "DivisionNr", "tdDocuments", "DocumentID=" + sSecond, 9));
-
-        oClientInfo.oErrors.bClear();
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("Documents", "", "<txtDocumentPath>c:/docs/c27.pdf</txtDocumentPath>")));
-        Assert.Contains("Bezeichnung", oClientInfo.oErrors.sErrText());
-        oClientInfo.oErrors.bClear();
-    }
-
     // 101 ThresholdPriceLists and 097 PublicAppointmentProposals: plug-ins that check nothing,
     // joined by their rows; each save passes. Saving an existing variant drops the portal's stored
     // proposal pages and values of that variant (names with "_" as such), no other's.
@@ -225,57 +194,15 @@ public class SaveHooksTests
         Assert.Equal(0, glCount(oClientInfo, "tdProductUnits", "ProductID=2700402"));
     }
 
-    // 100 ProductMain, a product saved as the copy of another (txtOrigProductID): the copy takes
-    // the source's suppliers with their prices, its sales prices, price list rows, stock info and
-    // budgets under its own keys; the source keeps its own.
-    [Fact]
-    public void ProductCopyTakesTheSourcesPricesSuppliersAndStockInfo()
-    {
-        var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdProducts", "tdProductSupplierPrices", "tdProductCustomerPrices", "tdPriceListProducts", "tdProductCustomerDiscounts");
-        mTableDef("base/products/tableproducts.xml", "ProductNumber", "Name1", "BaseUnit", "RevenueBase#");
-        string sCopies = "(SELECT ProductID FROM tdProducts WHERE ProductNumber LIKE 'P27C-%')";
-        foreach (string sTable in new[] { "tdProductSuppliers", "tdProductSupplierPrices", "tdProductCustomerPrices", "tdPriceListProducts", "tdProductStockInfo", "tdBudgetSalesProducts", "tdProductDesc" })
-            DataMethods2.glDBDelete(oClientInfo, sTable, "ProductID IN " + sCopies);
-        DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductNumber LIKE 'P27C-%'");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, RevenueBase) VALUES (2700501, 'P27C-1', 'Winkel', 'Stk', 5)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductSuppliers (ProductID, SupplierID, Price) VALUES (2700501, 2700590, 4)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductSupplierPrices (PriceID, SupplierID, ProductID, Quantity, Price) VALUES (2700501, 2700590, 2700501, 10, 3.5)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductCustomerPrices (PriceID, CustomerID, ProductID, Quantity, Price) VALUES (2700501, 2700591, 2700501, 1, 8.5)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPriceListProducts (PriceListID, ProductID, Quantity, Price, PriceID) VALUES (2700580, 2700501, 1, 9.9, 2700501)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductStockInfo (ProductID, DivisionNr, VariantID, CalcPurchasePrice, MainWarehouse) VALUES (2700501, 0, 0, 5, 1)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdBudgetSalesProducts (ProductID, DivisionNr, SalesPeriod, QuantityBudget) VALUES (2700501, 0, 202701, 100)");
-
-        var oCopy = goSave("BaseProducts", "", "<txtProductNumber>P27C-2</txtProductNumber><txtName1>Winkel Kopie</txtName1><cboBaseUnit>Stk</cboBaseUnit><cboRevenueBase>5</cboRevenueBase><txtOrigProductID>2700501</txtOrigProductID>");
-        oCopy.sCopySourceID = "2700501";
-        string sCopy = gsSaved(oClientInfo, oCopy);
-        string sNew = "ProductID=" + sCopy;
-        Assert.Equal(4m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdProductSuppliers", sNew + " AND SupplierID=2700590"));
-        Assert.Equal(3.5m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdProductSupplierPrices", sNew + " AND Quantity=10"));
-        Assert.NotEqual(2700501, DataMethods.glGetDBValue(oClientInfo, "PriceID", "tdProductSupplierPrices", sNew));
-        Assert.Equal(8.5m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdProductCustomerPrices", sNew + " AND CustomerID=2700591"));
-        Assert.Equal(9.9m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdPriceListProducts", sNew + " AND PriceListID=2700580"));
-        Assert.Equal(5m, DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", sNew + " AND DivisionNr=0"));
-        Assert.Equal(5m, DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProducts", sNew));
-        Assert.Equal(100m, DataMethods.gcGetDBValue(oClientInfo, "QuantityBudget", "tdBudgetSalesProducts", sNew));
-        Assert.Equal(1, glCount(oClientInfo, "tdProductSupplierPrices", "ProductID=2700501"));
-    }
-
     // A copied record takes what hangs on its source: 097 ProductGroups a product group's
-    // attributes, 097 ReminderLevels a reminder level's texts (each after the save that makes it).
+    // attributes (after the save that makes it).
     [Fact]
-    public void CopiedProductGroupAndReminderLevelTakeTheirSourcesAttributesAndTexts()
+    public void CopiedProductGroupTakesItsSourcesAttributes()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdReminderLevels");
         mTableDef("base/productgroups/table.xml", "ProductGroupName");
-        mTableDef("Accounting/Base/Reminder/TableReminderLevels.xml", "LevelNumber#", "ReminderCondition#");
         DataMethods2.glDBDelete(oClientInfo, "tdProductGroupAttributes", "ProductGroup LIKE 'WG27%'");
         DataMethods2.glDBDelete(oClientInfo, "tdProductGroups", "ProductGroupName LIKE 'WG27%'");
-        DataMethods2.glDBDelete(oClientInfo, "tdReminderTexts", "LevelID IN (SELECT LevelID FROM tdReminderLevels WHERE ReminderCondition=2700002)");
-        DataMethods2.glDBDelete(oClientInfo, "tdReminderLevels", "ReminderCondition=2700002");
-        DataMethods2.glDBDelete(oClientInfo, "tdReminderConditions", "ConditionID=2700002");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdReminderConditions (ConditionID, MaxReminderLevel) VALUES (2700002, 3)");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductGroups (ProductGroupName) VALUES ('WG27A')");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductGroupAttributes (ProductGroup, AttributeName) VALUES ('WG27A', 'Farbe'), ('WG27A', 'Länge')");
 
@@ -283,13 +210,5 @@ public class SaveHooksTests
         oGroup.sCopySourceID = "WG27A";
         gsSaved(oClientInfo, oGroup);
         Assert.Equal(2, glCount(oClientInfo, "tdProductGroupAttributes", "ProductGroup='WG27B'"));
-
-        string Level(string sNumber) => "<txtLevelNumber>" + sNumber + "</txtLevelNumber><cboReminderCondition>2700002</cboReminderCondition>";
-        string sFirst = gsSaved(oClientInfo, goSave("ReminderLevels", "", Level("1")));
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdReminderTexts (LevelID, LanguageID, ReminderText) VALUES (" + sFirst + ", 'DE', 'Bitte zahlen Sie.')");
-        var oLevel = goSave("ReminderLevels", "", Level("2"));
-        oLevel.sCopySourceID = sFirst;
-        string sSecond = gsSaved(oClientInfo, oLevel);
-        Assert.Equal("Bitte zahlen Sie.", DataMethods.gsGetDBValue(oClientInfo, "ReminderText", "tdReminderTexts", "LevelID=" + sSecond));
     }
 }

@@ -166,10 +166,7 @@ Public Class AspToolsTests
     <Fact>
     Public Sub MainMenuTellsOfNewTasksOncePerSession()
         Dim oClientInfo = goSession(sAdmin)
-        Dim sAppPath = IO.Path.Combine(IO.Path.GetTempPath(), "asptools" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(IO.Path.Combine(sAppPath, "ie50", "System", "Menu"))
-        IO.File.WriteAllText(IO.Path.Combine(sAppPath, "ie50", "System", "Menu", "MainMenuWorkplace.xml"), "<Menu/>")
-        oClientInfo.sAppPath = sAppPath
+        oClientInfo.sAppPath = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web"))
         DataMethods2.glDBDelete(oClientInfo, "tsTasks", "TaskID IN (9701, 9702)")
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsTasks (TaskID, UserName, TaskDone) VALUES (9701, 'ADM', 0), (9702, 'ADM', -1)")
         DataMethods2.glDBDelete(oClientInfo, "tsSettings", "Setting='VersionInfo'")
@@ -183,7 +180,6 @@ Public Class AspToolsTests
             Assert.DoesNotContain("neue+Aufgaben", AspMenu.gsWriteMainMenu(oClientInfo, Nothing, "MainMenuWorkplace", "Start"))
         Finally
             DataMethods2.glDBDelete(oClientInfo, "tsTasks", "TaskID IN (9701, 9702)")
-            IO.Directory.Delete(sAppPath, True)
         End Try
     End Sub
 

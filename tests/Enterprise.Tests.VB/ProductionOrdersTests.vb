@@ -10,21 +10,10 @@ Public Class ProductionOrdersTests
 
     Private Const sClientID As String = "wf00000000-0000-0000-0000-000000000001"
 
-    ' The table definitions that the order and position saves read under the application path.
+    ' The application path of the web start (web/), whose table definitions the order and position
+    ' saves read.
     Friend Shared Function gsAppPath() As String
-        Dim sPath = Path.Combine(Path.GetTempPath(), "ProductionOrdersTests")
-        Dim sDir = Path.Combine(sPath, "ie50", "manufacturing", "basedata", "ProductionOrders")
-        Directory.CreateDirectory(sDir)
-        File.WriteAllText(Path.Combine(sDir, "tableProductionOrderMain.xml"), "<Table><OrderNumber><DBTYPE>0</DBTYPE></OrderNumber>" &
-            "<ComponentID><DBTYPE>1</DBTYPE><REQUIRED>1</REQUIRED></ComponentID><VariantID><DBTYPE>1</DBTYPE></VariantID>" &
-            "<MainProductionOrderID><DBTYPE>1</DBTYPE></MainProductionOrderID><ComponentUnit><DBTYPE>0</DBTYPE></ComponentUnit>" &
-            "<BaseUnit><DBTYPE>0</DBTYPE></BaseUnit><CreationUser><DBTYPE>0</DBTYPE></CreationUser>" &
-            "<DivisionNr><DBTYPE>1</DBTYPE></DivisionNr></Table>")
-        File.WriteAllText(Path.Combine(sDir, "tableProductionOrderPos.xml"), "<Table><PosIndex><DBTYPE>1</DBTYPE></PosIndex>" &
-            "<ComponentPosID><DBTYPE>1</DBTYPE></ComponentPosID><ComponentPosTypeID><DBTYPE>1</DBTYPE></ComponentPosTypeID>" &
-            "<ReferenceKeyID><DBTYPE>1</DBTYPE></ReferenceKeyID><Quantity><DBTYPE>2</DBTYPE></Quantity>" &
-            "<ComponentPosUnit><DBTYPE>0</DBTYPE></ComponentPosUnit><ComponentBaseQuantity><DBTYPE>2</DBTYPE></ComponentBaseQuantity></Table>")
-        Return sPath
+        Return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web"))
     End Function
 
     <Fact>
