@@ -29,13 +29,6 @@ public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBDelete(oClientInfo, sTable, sWhere);
     }
 
-    // The record ID of a save the page accepted.
-    static string gsID(string sAnswer)
-    {
-        Assert.StartsWith("OK;", sAnswer);
-        return sAnswer.Substring(3);
-    }
-
     // A new customer and a change of it are logged (098 ChangeLog, the page's last plug-in) with the
     // fields of the page's template, when the entity's log type asks for values.
     [Fact]
@@ -51,7 +44,7 @@ public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsChangeLogTables (EntityID, LogType) VALUES (1100, 2)");
         try
         {
-            string sFirst = gsID(msSave("BaseCustomers", "", "", "<txtName1>Kunde 27 A</txtName1><txtCity>Köln</txtCity><txtCustomerNumber>K27-1</txtCustomerNumber>" +
+            string sFirst = BaseEditPage.gsID(msSave("BaseCustomers", "", "", "<txtName1>Kunde 27 A</txtName1><txtCity>Köln</txtCity><txtCustomerNumber>K27-1</txtCustomerNumber>" +
                 "<cboCustomerGroup>Handel</cboCustomerGroup><txtEUVATNumber>DE 123 456 789</txtEUVATNumber><cboTaxEUCountry>DE</cboTaxEUCountry>"));
             int lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + sFirst, 0);
             Assert.Equal("Kunde 27 A", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdAddresses", "AddressID=" + lAddressID));
@@ -61,7 +54,7 @@ public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
             Assert.Equal("K27-1", DataMethods.gsGetDBValue(oClientInfo, "ValueNew", "tsChangeLogValues", "LogID=" + lLogID + " AND FieldName='CustomerNumber'"));
 
             // Austria's ids are not checked for their layout.
-            string sSecond = gsID(msSave("BaseCustomers", "", "", "<txtName1>Kunde 27 B</txtName1><txtCustomerNumber>K27-2</txtCustomerNumber>" +
+            string sSecond = BaseEditPage.gsID(msSave("BaseCustomers", "", "", "<txtName1>Kunde 27 B</txtName1><txtCustomerNumber>K27-2</txtCustomerNumber>" +
                 "<txtEUVATNumber>ATX</txtEUVATNumber><cboTaxEUCountry>AT</cboTaxEUCountry>"));
             Assert.NotEqual(sFirst, sSecond);
 
@@ -100,7 +93,7 @@ public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
 
         foreach (string sNo in new[] { "1", "2" })
         {
-            string sID = gsID(msSave("BaseSuppliers", "", "", "<txtName1>Lieferant 27 " + sNo + "</txtName1><txtEMail>l" + sNo + "@example.org</txtEMail>" +
+            string sID = BaseEditPage.gsID(msSave("BaseSuppliers", "", "", "<txtName1>Lieferant 27 " + sNo + "</txtName1><txtEMail>l" + sNo + "@example.org</txtEMail>" +
                 "<txtSupplierNumber>L27-" + sNo + "</txtSupplierNumber><cboSupplierGroup>Teile</cboSupplierGroup>"));
             Assert.Equal("L27-" + sNo, DataMethods.gsGetDBValue(oClientInfo, "SupplierNumber", "tdSuppliers", "SupplierID=" + sID));
             Assert.Equal("Teile", DataMethods.gsGetDBValue(oClientInfo, "SupplierGroup", "tdSuppliers", "SupplierID=" + sID));
@@ -131,7 +124,7 @@ public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
             mDeleteRoles(oClientInfo, oRole[1], oRole[3], "R27-%");
             foreach (string sNo in new[] { "1", "2" })
             {
-                string sID = gsID(msSave(oRole[0], "", "", "<txtName1>" + oRole[0] + " 27 " + sNo + "</txtName1><txt" + oRole[3] + ">R27-" + sNo + "</txt" + oRole[3] + ">"));
+                string sID = BaseEditPage.gsID(msSave(oRole[0], "", "", "<txtName1>" + oRole[0] + " 27 " + sNo + "</txtName1><txt" + oRole[3] + ">R27-" + sNo + "</txt" + oRole[3] + ">"));
                 Assert.Equal("R27-" + sNo, DataMethods.gsGetDBValue(oClientInfo, oRole[3], oRole[1], oRole[2] + "=" + sID));
                 Assert.Equal(oRole[0] + " 27 " + sNo, DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdAddresses",
                     "AddressID=" + DataMethods.glGetDBValue(oClientInfo, "AddressID", oRole[1], oRole[2] + "=" + sID)));
@@ -160,7 +153,7 @@ public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
         {
             foreach (string sNo in new[] { "1", "2" })
             {
-                string sID = gsID(msSave("BaseRepresentatives", "", "", "<txtName1>Vertreter 35 " + sNo + "</txtName1><txtRepresentativeNumber>V35-" + sNo +
+                string sID = BaseEditPage.gsID(msSave("BaseRepresentatives", "", "", "<txtName1>Vertreter 35 " + sNo + "</txtName1><txtRepresentativeNumber>V35-" + sNo +
                     "</txtRepresentativeNumber><cboCommissionGroup>G35</cboCommissionGroup>"));
                 Assert.Equal("G35", DataMethods.gsGetDBValue(oClientInfo, "CommissionGroup", "tdRepresentatives", "RepresentativeID=" + sID));
                 Assert.Equal(1.5m, DataMethods.gcGetDBValue(oClientInfo, "CommissionFactor", "tdRepresentatives", "RepresentativeID=" + sID));

@@ -22,12 +22,6 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
         return BaseEditPage.gsSave(moApp, sEdit, 0, sRecordID, "<DlgParams>" + sOrig + "</DlgParams>", "<DlgParams>" + sValues + "</DlgParams>", sCopySourceID);
     }
 
-    static string gsID(string sAnswer)
-    {
-        Assert.StartsWith("OK;", sAnswer);
-        return sAnswer.Substring(3);
-    }
-
     // 021 Plannings: a new planning is created (121's glCreatePlanning) and takes the page's
     // other values; one without a description is refused.
     [Fact]
@@ -36,8 +30,8 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
         var oClientInfo = goSession();
         Issue27IDs.mFromOwnRange(oClientInfo, "tdResourcePlannings");
         DataMethods2.glDBDelete(oClientInfo, "tdResourcePlannings", "PlanningDesc LIKE 'Plan 27%'");
-        string sFirst = gsID(msSave("ResourcePlannings", "", "<txtPlanningDesc>Plan 27 A</txtPlanningDesc><cboPlanningTypeID>2</cboPlanningTypeID><txtPlanningNumber>PL-27</txtPlanningNumber>"));
-        string sSecond = gsID(msSave("ResourcePlannings", "", "<txtPlanningDesc>Plan 27 B</txtPlanningDesc>"));
+        string sFirst = BaseEditPage.gsID(msSave("ResourcePlannings", "", "<txtPlanningDesc>Plan 27 A</txtPlanningDesc><cboPlanningTypeID>2</cboPlanningTypeID><txtPlanningNumber>PL-27</txtPlanningNumber>"));
+        string sSecond = BaseEditPage.gsID(msSave("ResourcePlannings", "", "<txtPlanningDesc>Plan 27 B</txtPlanningDesc>"));
         Assert.NotEqual(sFirst, sSecond);
         Assert.Equal("Plan 27 A", DataMethods.gsGetDBValue(oClientInfo, "PlanningDesc", "tdResourcePlannings", "PlanningID=" + sFirst));
         Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "PlanningTypeID", "tdResourcePlannings", "PlanningID=" + sFirst));
@@ -60,16 +54,16 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBDelete(oClientInfo, "tdImportTemplates", "TemplateName LIKE 'Bank 27%'");
         foreach (string sNo in new[] { "A", "B" })
         {
-            string sSchema = gsID(msSave("LiquiditySchemas", "", "<txtSchemaDesc>Plan 27 " + sNo + "</txtSchemaDesc>"));
+            string sSchema = BaseEditPage.gsID(msSave("LiquiditySchemas", "", "<txtSchemaDesc>Plan 27 " + sNo + "</txtSchemaDesc>"));
             Assert.Equal("ADM", DataMethods.gsGetDBValue(oClientInfo, "CreationUser", "tdLiquiditySchema", "SchemaID=" + sSchema));
-            string sTemplate = gsID(msSave("BankImportTemplates", "", "<txtTemplateName>Bank 27 " + sNo + "</txtTemplateName><txtSeperator>;</txtSeperator><chkContainsHeader>-1</chkContainsHeader>"));
+            string sTemplate = BaseEditPage.gsID(msSave("BankImportTemplates", "", "<txtTemplateName>Bank 27 " + sNo + "</txtTemplateName><txtSeperator>;</txtSeperator><chkContainsHeader>-1</chkContainsHeader>"));
             Assert.Equal(";", DataMethods.gsGetDBValue(oClientInfo, "Seperator", "tdImportTemplates", "TemplateID=" + sTemplate));
             Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "ContainsHeader", "tdImportTemplates", "TemplateID=" + sTemplate));
         }
         string sA = DataMethods.gsGetDBValue(oClientInfo, "SchemaID", "tdLiquiditySchema", "SchemaDesc='Plan 27 A'");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdLiquiditySchemaPos (PosID, SchemaID, PosIndex, PosDescription) VALUES (1, " + sA + ", 1, 'Bank'), (2, " + sA + ", 2, 'Kasse')");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdLiquidityManualValues (SchemaID, PosID, Value, Description) VALUES (" + sA + ", 2, 500, 'Bestand')");
-        string sC = gsID(msSave("LiquiditySchemas", "", "<txtSchemaDesc>Plan 27 C</txtSchemaDesc>", "", sA));
+        string sC = BaseEditPage.gsID(msSave("LiquiditySchemas", "", "<txtSchemaDesc>Plan 27 C</txtSchemaDesc>", "", sA));
         Assert.Equal("Kasse", DataMethods.gsGetDBValue(oClientInfo, "PosDescription", "tdLiquiditySchemaPos", "SchemaID=" + sC + " AND PosID=2"));
         Assert.Equal(500m, DataMethods.gcGetDBValue(oClientInfo, "Value", "tdLiquidityManualValues", "SchemaID=" + sC + " AND PosID=2", 0m));
         Assert.Equal("OK;" + sA, msSave("LiquiditySchemas", sA, "<txtSchemaDesc>Plan 27 A2</txtSchemaDesc>", "<txtSchemaDesc>Plan 27 A</txtSchemaDesc>"));
@@ -94,10 +88,10 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBDelete(oClientInfo, "tdReminderConditions", "ConditionID=2700001");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdReminderConditions (ConditionID, MaxReminderLevel) VALUES (2700001, 2)");
         string Level(string sNumber) => "<txtLevelNumber>" + sNumber + "</txtLevelNumber><cboReminderCondition>2700001</cboReminderCondition><txtReminderFee>5</txtReminderFee>";
-        string sFirst = gsID(msSave("ReminderLevels", "", Level("1")));
+        string sFirst = BaseEditPage.gsID(msSave("ReminderLevels", "", Level("1")));
         Assert.Equal(5m, DataMethods.gcGetDBValue(oClientInfo, "ReminderFee", "tdReminderLevels", "LevelID=" + sFirst));
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdReminderTexts (LevelID, LanguageID, ReminderText) VALUES (" + sFirst + ", 'DE', 'Bitte zahlen Sie.')");
-        string sSecond = gsID(msSave("ReminderLevels", "", Level("2"), "", sFirst));
+        string sSecond = BaseEditPage.gsID(msSave("ReminderLevels", "", Level("2"), "", sFirst));
         Assert.Equal("Bitte zahlen Sie.", DataMethods.gsGetDBValue(oClientInfo, "ReminderText", "tdReminderTexts", "LevelID=" + sSecond));
         Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdReminderLevels", "ReminderCondition=2700001"));
         Assert.Contains("Die Mahnstufe ist bereits vergeben", msSave("ReminderLevels", "", Level("2")));
@@ -118,9 +112,9 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
         string sDocuments = "DocumentID IN (SELECT DocumentID FROM tdDocuments WHERE DocumentDesc LIKE 'Dokument 27%')";
         DataMethods2.glDBDelete(oClientInfo, "tdDocumentsUserSettings", sDocuments);
         DataMethods2.glDBDelete(oClientInfo, "tdDocuments", "DocumentDesc LIKE 'Dokument 27%'");
-        string sFirst = gsID(msSave("Documents", "", "<txtDocumentDesc>Dokument 27 A</txtDocumentDesc><txtDocumentPath>c:/docs/a27.pdf</txtDocumentPath>" +
+        string sFirst = BaseEditPage.gsID(msSave("Documents", "", "<txtDocumentDesc>Dokument 27 A</txtDocumentDesc><txtDocumentPath>c:/docs/a27.pdf</txtDocumentPath>" +
             "<cboDocumentGroup>Verträge</cboDocumentGroup><txtVersionText>erste Fassung</txtVersionText><chkIsMyFavorit>-1</chkIsMyFavorit>"));
-        string sSecond = gsID(msSave("Documents", "", "<txtDocumentDesc>Dokument 27 B</txtDocumentDesc><txtDocumentPath>c:/docs/b27.txt</txtDocumentPath>"));
+        string sSecond = BaseEditPage.gsID(msSave("Documents", "", "<txtDocumentDesc>Dokument 27 B</txtDocumentDesc><txtDocumentPath>c:/docs/b27.txt</txtDocumentPath>"));
         Assert.NotEqual(sFirst, sSecond);
         Assert.Equal("Verträge", DataMethods.gsGetDBValue(oClientInfo, "DocumentGroup", "tdDocuments", "DocumentID=" + sFirst));
         Assert.Equal("erste Fassung", DataMethods.gsGetDBValue(oClientInfo, "VersionText", "tdDocuments", "DocumentID=" + sFirst));
@@ -148,8 +142,8 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBDelete(oClientInfo, "tdCRMEvents", "CRMEventName LIKE 'Messe 35%'");
         string Event(string sName, string sShort) => "<txtCRMEventName>" + sName + "</txtCRMEventName><txtCRMEventCity>Ulm</txtCRMEventCity>" +
             "<txtXmlMasterPage2><DlgParams><![CDATA[" + sShort + "]]></DlgParams></txtXmlMasterPage2><txtXmlMasterPage3><DlgParams><![CDATA[Programm " + sShort + "]]></DlgParams></txtXmlMasterPage3>";
-        string sFirst = gsID(msSave("CRMEvents", "", Event("Messe 35 A", "Frühjahr")));
-        string sSecond = gsID(msSave("CRMEvents", "", Event("Messe 35 B", "Herbst")));
+        string sFirst = BaseEditPage.gsID(msSave("CRMEvents", "", Event("Messe 35 A", "Frühjahr")));
+        string sSecond = BaseEditPage.gsID(msSave("CRMEvents", "", Event("Messe 35 B", "Herbst")));
         Assert.NotEqual(sFirst, sSecond);
         Assert.Equal("Ulm", DataMethods.gsGetDBValue(oClientInfo, "CRMEventCity", "tdCRMEvents", "CRMEventID=" + sFirst));
         Assert.Equal("Frühjahr", DataMethods.gsGetDBValue(oClientInfo, "CRMEventDescShort", "tdCRMEvents", "CRMEventID=" + sFirst));
@@ -173,8 +167,8 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOrderOnOpp", -1);
         try
         {
-            string sFirst = gsID(msSave("SalesOpportunities", "", "<txtOpportunityDesc>Chance 35 A</txtOpportunityDesc><txtOrderID>3500001</txtOrderID>"));
-            string sSecond = gsID(msSave("SalesOpportunities", "", "<txtOpportunityDesc>Chance 35 B</txtOpportunityDesc>"));
+            string sFirst = BaseEditPage.gsID(msSave("SalesOpportunities", "", "<txtOpportunityDesc>Chance 35 A</txtOpportunityDesc><txtOrderID>3500001</txtOrderID>"));
+            string sSecond = BaseEditPage.gsID(msSave("SalesOpportunities", "", "<txtOpportunityDesc>Chance 35 B</txtOpportunityDesc>"));
             Assert.NotEqual(sFirst, sSecond);
             Assert.Equal(3500001, DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOpportunities", "OpportunityID=" + sFirst));
 
@@ -216,10 +210,10 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOppsOnProject", 2);
         try
         {
-            string sFirst = gsID(msSave("Projects", "", "<txtProjectNumber>PR35-1</txtProjectNumber><txtMatchcode>Projekt 35</txtMatchcode>"));
+            string sFirst = BaseEditPage.gsID(msSave("Projects", "", "<txtProjectNumber>PR35-1</txtProjectNumber><txtMatchcode>Projekt 35</txtMatchcode>"));
             DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProjectOrderPos (ProjectOrderPosID, ProjectID, OrderID, ProductID, Quantity, Price, IsCalculated) VALUES (3500001, " +
                 sFirst + ", 6601, 9471, 4, 2.5, -1)");
-            string sCopy = gsID(msSave("Projects", "", "<txtProjectNumber>PR35-2</txtProjectNumber><txtMatchcode>Kopie 35</txtMatchcode>", "", sFirst));
+            string sCopy = BaseEditPage.gsID(msSave("Projects", "", "<txtProjectNumber>PR35-2</txtProjectNumber><txtMatchcode>Kopie 35</txtMatchcode>", "", sFirst));
             Assert.Equal("Kopie 35", DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdProjects", "ProjectID=" + sCopy));
             Assert.Equal(4m, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdProjectOrderPos", "ProjectID=" + sCopy + " AND ProductID=9471"));
             Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "IsCalculated", "tdProjectOrderPos", "ProjectID=" + sCopy, 9));

@@ -15,4 +15,11 @@ static class BaseEditPage
         int lStart = sPage.IndexOf("<p id=\"Answer\">") + 15;
         return WebUtility.HtmlDecode(sPage.Substring(lStart, sPage.IndexOf("</p>", lStart) - lStart)).Trim();
     }
+
+    // The record ID of a save the page accepted.
+    internal static string gsID(string sAnswer)
+    {
+        Xunit.Assert.StartsWith("OK;", sAnswer);
+        return sAnswer.Substring(3);
+    }
 }

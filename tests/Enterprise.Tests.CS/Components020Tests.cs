@@ -44,9 +44,7 @@ public class Components020Tests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdImportTemplateFields(TemplatePosID,TemplateID,FieldName,OrderIndex) VALUES (9901,9901,'BU2-Nr',1),(9902,9901,'BU2-Name',2)");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdImportComponentFieldTransformation(TemplateID,Field,Source,Destination) VALUES (9901,'BU2-Einheit','St','Stk')");
 
-        string sNew = BaseEditPage.gsSave(moApp, "ComponentImportTemplates", 0, "", "<Values/>", "<Values><TemplateName>BU2-Kopie</TemplateName><Seperator>;</Seperator></Values>", "9901");
-        Assert.StartsWith("OK;", sNew);
-        string sNewID = sNew.Substring(3);
+        string sNewID = BaseEditPage.gsID(BaseEditPage.gsSave(moApp, "ComponentImportTemplates", 0, "", "<Values/>", "<Values><TemplateName>BU2-Kopie</TemplateName><Seperator>;</Seperator></Values>", "9901"));
         Assert.Equal("BU2-Kopie", DataMethods.gsGetDBValue(oClientInfo, "TemplateName", "tdImportTemplates", "TemplateID=" + sNewID));
         Assert.Equal(";", DataMethods.gsGetDBValue(oClientInfo, "Seperator", "tdImportTemplates", "TemplateID=" + sNewID));
         Assert.Equal("ADM", DataMethods.gsGetDBValue(oClientInfo, "CreationUser", "tdImportTemplates", "TemplateID=" + sNewID));

@@ -29,12 +29,6 @@ public class ProductSavesTests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductNumber LIKE '" + sPrefix + "%'");
     }
 
-    static string gsID(string sAnswer)
-    {
-        Assert.StartsWith("OK;", sAnswer);
-        return sAnswer.Substring(3);
-    }
-
     // A product saved as the copy of another (txtOrigProductID) takes the source's suppliers with
     // their prices, its sales prices, price list rows, stock info and budgets under its own keys;
     // the source keeps its own.
@@ -47,10 +41,10 @@ public class ProductSavesTests : IClassFixture<AspSystemTests.WebApp>
         mDeleteProducts(oClientInfo, "P27-");
         mDeleteProducts(oClientInfo, "P27C-");
 
-        string sFirst = gsID(msSave("", "", "<txtProductNumber>P27-1</txtProductNumber><txtName1>Schraube</txtName1><cboBaseUnit>Stk</cboBaseUnit><cboProductType>8</cboProductType>"));
+        string sFirst = BaseEditPage.gsID(msSave("", "", "<txtProductNumber>P27-1</txtProductNumber><txtName1>Schraube</txtName1><cboBaseUnit>Stk</cboBaseUnit><cboProductType>8</cboProductType>"));
         Assert.Equal("Schraube", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=" + sFirst));
         Assert.Equal(8, DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts", "ProductID=" + sFirst));
-        string sSecond = gsID(msSave("", "", "<txtProductNumber>P27-2</txtProductNumber><txtName1>Mutter</txtName1><cboBaseUnit>Stk</cboBaseUnit>"));
+        string sSecond = BaseEditPage.gsID(msSave("", "", "<txtProductNumber>P27-2</txtProductNumber><txtName1>Mutter</txtName1><cboBaseUnit>Stk</cboBaseUnit>"));
         Assert.NotEqual(sFirst, sSecond);
 
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, RevenueBase) VALUES (2700501, 'P27C-1', 'Winkel', 'Stk', 5)");
@@ -60,7 +54,7 @@ public class ProductSavesTests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPriceListProducts (PriceListID, ProductID, Quantity, Price, PriceID) VALUES (2700580, 2700501, 1, 9.9, 2700501)");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductStockInfo (ProductID, DivisionNr, VariantID, CalcPurchasePrice, MainWarehouse) VALUES (2700501, 0, 0, 5, 1)");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdBudgetSalesProducts (ProductID, DivisionNr, SalesPeriod, QuantityBudget) VALUES (2700501, 0, 202701, 100)");
-        string sCopy = gsID(msSave("", "", "<txtProductNumber>P27C-2</txtProductNumber><txtName1>Winkel Kopie</txtName1><cboBaseUnit>Stk</cboBaseUnit><cboRevenueBase>5</cboRevenueBase>" +
+        string sCopy = BaseEditPage.gsID(msSave("", "", "<txtProductNumber>P27C-2</txtProductNumber><txtName1>Winkel Kopie</txtName1><cboBaseUnit>Stk</cboBaseUnit><cboRevenueBase>5</cboRevenueBase>" +
             "<txtOrigProductID>2700501</txtOrigProductID>", 0, "2700501"));
         string sNew = "ProductID=" + sCopy;
         Assert.Equal(4m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdProductSuppliers", sNew + " AND SupplierID=2700590"));
@@ -94,7 +88,7 @@ public class ProductSavesTests : IClassFixture<AspSystemTests.WebApp>
         try
         {
             foreach (string sNo in new[] { "1", "2" })
-                gsID(msSave("", "", "<txtProductNumber>P27-E" + sNo + "</txtProductNumber><txtEANNumber>400000002700" + sNo + "</txtEANNumber>"));
+                BaseEditPage.gsID(msSave("", "", "<txtProductNumber>P27-E" + sNo + "</txtProductNumber><txtEANNumber>400000002700" + sNo + "</txtEANNumber>"));
             Assert.Contains("(Varianten)", msSave("", "", "<txtProductNumber>P27-E3</txtProductNumber><txtEANNumber>4000000027009</txtEANNumber>"));
 
             Assert.Contains("4000000027001", msSave("2700001", "", "<txtProductID>9561</txtProductID><txtEANNumber>4000000027001</txtEANNumber>", 2));
