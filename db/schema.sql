@@ -1960,6 +1960,8 @@ INSERT INTO tdLeadSources VALUES (1, 'Messe') ON CONFLICT DO NOTHING;
 INSERT INTO tdLeadStates VALUES (1, 'Neu'), (2, 'In Arbeit') ON CONFLICT DO NOTHING;
 INSERT INTO tdRepresentatives VALUES (1, 12403) ON CONFLICT DO NOTHING;
 INSERT INTO tdPartners VALUES (1, 12404) ON CONFLICT DO NOTHING;
+-- The next IDs that the representative and partner dialogs (095) give are past these rows.
+INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdRepresentatives', 1), ('tdPartners', 1) ON CONFLICT (TableName) DO NOTHING;
 INSERT INTO tdLeads (LeadID, AddressID, LeadNumber, FirstContactDate, LeadDesc, LeadSource, LeadState, Result, RepresentativeID, TransferDate, MemoText) VALUES
   (1, 12401, 'L-0001', '2026-03-01', 'Anlage', 1, 1, 1, 1, '2026-03-05', 'Rückruf'),
   (2, 12402, 'L-0002', '2026-04-01', 'Wartung', 1, 2, 0, NULL, NULL, NULL) ON CONFLICT DO NOTHING;
@@ -6166,6 +6168,7 @@ CREATE TABLE IF NOT EXISTS tdProjectOrderPos (ProjectID integer, OrderID integer
 -- the plug-in: an event's memos, an opportunity's competitor prices (and a completed one's order),
 -- a project's attributes and order positions (and a completed one's opportunities and offers).
 ALTER TABLE tdCRMEvents ADD COLUMN IF NOT EXISTS CRMEventDescShort text, ADD COLUMN IF NOT EXISTS CRMEventDescLong text;
+-- (the next event ID is past the sign-up page's event 1)
 INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdCRMEvents', 1) ON CONFLICT (TableName) DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdOpportunityCompetitors (OpportunityID integer, CompetitorID integer, CompetitorPrice numeric(19,4) NOT NULL DEFAULT 0,
   GetOrder smallint NOT NULL DEFAULT 0, MemoText text, PRIMARY KEY (OpportunityID, CompetitorID));
