@@ -753,7 +753,19 @@ CREATE TABLE tdAssets (
   AssetID                  integer PRIMARY KEY,
   AssetNumber              varchar(50),
   CurrentValue             numeric(19,4) NOT NULL DEFAULT 0,
-  AccrualVariantChangeDate timestamp
+  AccrualVariantChangeDate timestamp,
+  AssetAccrualVariantName  varchar(100),
+  PurchaseDate             timestamp,
+  RetirementDate           timestamp,
+  PurchasePrice            numeric(19,4) NOT NULL DEFAULT 0,
+  AssetAccountID           integer NOT NULL DEFAULT 0,
+  AccrualAccountID         integer NOT NULL DEFAULT 0,
+  RetirementAccountID      integer NOT NULL DEFAULT 0,
+  AssetAccrualTableID      integer NOT NULL DEFAULT 0,
+  Lifetime                 integer NOT NULL DEFAULT 0,
+  LifetimePercental        numeric(19,4) NOT NULL DEFAULT 0,
+  LastCarryingAmount       numeric(19,4) NOT NULL DEFAULT 0,
+  InActive                 smallint NOT NULL DEFAULT 0
 );
 CREATE TABLE tdAssetBookings (
   AssetBookingID integer PRIMARY KEY,
@@ -763,12 +775,19 @@ CREATE TABLE tdAssetBookings (
   BookingPeriod  varchar(20)
 );
 INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('Assets', 'Anlagen', 'Assets', -1);
-INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
-  ('Assets', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_UniqueNumberValidation'),
-  ('Assets', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_AccrualDataValidation');
+INSERT INTO tsEntities (EntityName, DBTableName, DBIndexField, DBIndexFieldType) VALUES ('Assets', 'tdAssets', 'AssetID', 1) ON CONFLICT DO NOTHING;
+-- The checks read the asset as stored, so the General save of the page follows them.
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('Assets', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_UniqueNumberValidation', 'accounting/assets/table.xml', 'tdAssets', 'AssetID', 1, 1),
+  ('Assets', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_AccrualDataValidation', 'accounting/assets/table.xml', 'tdAssets', 'AssetID', 1, 1),
+  ('Assets', 0, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'accounting/assets/table.xml', 'tdAssets', 'AssetID', 1, 1);
 -- The depreciation variants that the variant checks read (issue 27).
 CREATE TABLE IF NOT EXISTS tdAssetAccrualVariants (AssetAccrualVariantID integer PRIMARY KEY, AssetAccrualVariantName varchar(100),
-  AccrualType integer NOT NULL DEFAULT 0, BookingInterval integer NOT NULL DEFAULT 0);
+  AccrualType integer NOT NULL DEFAULT 0, BookingInterval integer NOT NULL DEFAULT 0, ValidFromDate timestamp, ValidToDate timestamp,
+  ValidFromAmount numeric(19,4) NOT NULL DEFAULT 0, ValidToAmount numeric(19,4) NOT NULL DEFAULT 0, LinearVariantName varchar(100));
+CREATE TABLE IF NOT EXISTS tdAssetBookingTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(100), BookingText varchar(255),
+  BookingDirection integer NOT NULL DEFAULT 0, IsCalcPurchase integer NOT NULL DEFAULT 0, AttributionType integer NOT NULL DEFAULT 0,
+  BookingTemplate varchar(255), IsSystem smallint NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- Accounting (issue 13): 086 Balance, 053 Cost, 057 PaymentSEPA, 109 Konfipay. Periods and user
@@ -1030,8 +1049,9 @@ CREATE TABLE IF NOT EXISTS tsAspChartValues (ChartID integer PRIMARY KEY, ChartV
 -- plug-ins of base-data dialogs (tsBaseEditUpdates of 098) and the tables they write
 -- ---------------------------------------------------------------------------------------------
 -- 019 Attributes: the attribute dialog checks the list values before the save.
-INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
-  ('Attributes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Attributes', 'dorrador.BusinessTasks.Base.Updates.Attributes.Attributes');
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('Attributes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Attributes', 'dorrador.BusinessTasks.Base.Updates.Attributes.Attributes', 'base/attributes/table.xml', 'tdAttributes', 'AttributeName', 0, 0),
+  ('Attributes', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/attributes/table.xml', 'tdAttributes', 'AttributeName', 0, 0);
 -- 020 ImportTemplates: component import templates, their fields and field mappings.
 CREATE TABLE IF NOT EXISTS tdImportTemplates (TemplateID integer PRIMARY KEY, TemplateName varchar(100), TemplateType integer NOT NULL DEFAULT 0,
   CreationDate timestamp, CreationUser varchar(50), ChangeDate timestamp, ChangeUser varchar(50));
@@ -1044,8 +1064,9 @@ CREATE TABLE IF NOT EXISTS tdTimeModelEntries (TimeModelEntryID integer PRIMARY 
   TimeModelID integer NOT NULL DEFAULT 0, TimeModelEntryDesc varchar(100), IsDate timestamp, IsDay integer NOT NULL DEFAULT 0, FromTime timestamp,
   ToTime timestamp, DayDesc varchar(50), IsWorkingDay smallint NOT NULL DEFAULT 0, IsHighDay smallint NOT NULL DEFAULT 0,
   IsNonWorkingDay smallint NOT NULL DEFAULT 0, IsBreakTime smallint NOT NULL DEFAULT 0);
-INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
-  ('TimeModelEntryReasons', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Resources', 'dorrador.BusinessTasks.Base.Updates.Resources.TimeModelEntryReasons');
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('TimeModelEntryReasons', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'resources/timemodelentryreasons/table.xml', 'tdTimeModelEntryReasons', 'ReasonID', 1, 1),
+  ('TimeModelEntryReasons', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Resources', 'dorrador.BusinessTasks.Base.Updates.Resources.TimeModelEntryReasons', 'resources/timemodelentryreasons/table.xml', 'tdTimeModelEntryReasons', 'ReasonID', 1, 1);
 -- 022 UserBasics, UserEditions: the user dialog (page 0 the user, page 1 his editions).
 ALTER TABLE tsUsers ADD COLUMN IF NOT EXISTS UserNewsletter smallint NOT NULL DEFAULT 0;
 ALTER TABLE tsUsers ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
@@ -1057,22 +1078,26 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('Users', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Users', 'dorrador.BusinessTasks.Base.Updates.Users.UserBasics'),
   ('Users', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Users', 'dorrador.BusinessTasks.Base.Updates.Users.UserEditions');
 -- 094 CostCenterAllocations: a copied allocation takes the lines of its source.
+CREATE TABLE IF NOT EXISTS tdCostCenterAllocations (AllocationID integer PRIMARY KEY, AllocationDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdCostCenterAllocationPos (PosID integer PRIMARY KEY, AllocationID integer, CostID integer, PosValue numeric(19,4));
-INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
-  ('CostCenterAllocations', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.CostCenterAllocations');
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('CostCenterAllocations', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'accounting/cost/costcenterallocations/table.xml', 'tdCostCenterAllocations', 'AllocationID', 1, 1),
+  ('CostCenterAllocations', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.CostCenterAllocations', 'accounting/cost/costcenterallocations/table.xml', 'tdCostCenterAllocations', 'AllocationID', 1, 1);
 -- 097 Countries: one web-shop default country.
 CREATE TABLE IF NOT EXISTS tdCountries (CountryID varchar(10) PRIMARY KEY);
 ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS Webshopdefault smallint NOT NULL DEFAULT 0;
-INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
-  ('Countries', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Countries');
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('Countries', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/countries/table.xml', 'tdCountries', 'CountryID', 0, 0),
+  ('Countries', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Countries', 'base/countries/table.xml', 'tdCountries', 'CountryID', 0, 0);
 -- 097 SupportCases: the support case dialog's save (SupportCase: a new case with the next ID, or
 -- one loaded by its ID; the dialog's values, a field left out cleared, written to tdSupportCases).
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
   ('SupportCases', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SupportCases');
 -- 101 SalesAlternativePosTypes: one default alternative position type.
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosAlternativeTypes (TypeID integer PRIMARY KEY, TypeDesc varchar(100), DefaultType smallint NOT NULL DEFAULT 0);
-INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
-  ('SalesAlternativePosTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.SalesAlternativePosTypes');
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('SalesAlternativePosTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/alternativepostypes/table.xml', 'tdSalesOrderPosAlternativeTypes', 'TypeID', 1, 1),
+  ('SalesAlternativePosTypes', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.SalesAlternativePosTypes', 'sales/alternativepostypes/table.xml', 'tdSalesOrderPosAlternativeTypes', 'TypeID', 1, 1);
 -- The other save plug-ins of 021, 094-101 (issue 27), each on the page of its dialog. A plug-in
 -- that works on the record the page saved (sNewRecordID) follows the General save of its table.
 -- 094: liquidity schemas (their positions: 055) and the lines of cost objective allocations.
@@ -1137,29 +1162,54 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
 -- documents).
   ('BaseProducts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductMain'),
   ('BaseProducts', 1, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductValuation'),
-  ('BaseProducts', 2, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductVariants'),
   ('BaseProducts', 3, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopProducts'),
   ('BaseProducts', 3, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopDocuments'),
 -- 021, 094, 096-099, 101: plug-ins that save their own table or check before the save (below:
 -- a page saved by General, whose rows all name the page's table as General and ChangeLog read it).
   ('ResourcePlannings', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Resources', 'dorrador.BusinessTasks.Base.Updates.Resources.Plannings'),
-  ('CostObjectiveAllocations', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.CostObjectiveAllocations'),
   ('BankImportTemplates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.ImportTemplates'),
   ('LiquiditySchemas', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.Liquidity'),
-  ('AssetAccrualVariants', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetAccrualVariants_RangeValidation'),
-  ('AssetAccrualVariants', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetAccrualVariants_TypeIntervalValidation'),
-  ('AssetBookingTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetBookingTypes_SystemTypeValidation'),
   ('Documents', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.Documents'),
   ('ReminderLevels', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.ReminderLevels'),
-  ('SCShops', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SCShops'),
-  ('PublicAppointmentProposals', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.PublicAppointmentProposals'),
   ('SalesContacts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.SalesContacts'),
   ('TargetGroups', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Marketing', 'dorrador.BusinessTasks.Base.Updates.Marketing.TargetGroups'),
   ('BasePurchaseOrderStates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.OrderStates'),
   ('BaseSalesOrderStates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.OrderStates'),
-  ('PosTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PosTexts'),
-  ('ThresholdPriceLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.ThresholdPriceLists'),
-  ('SalesOrderContracts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.LinkedContract')
+  ('PosTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PosTexts')
+ON CONFLICT DO NOTHING;
+-- The dialogs whose page General saves (issue 35): a check of the stored record or of the posted
+-- values before the save, a plug-in that works on the new record (sNewRecordID) after it; the tables
+-- named after their entity that no other part reads.
+CREATE TABLE IF NOT EXISTS tdCostObjectiveAllocations (AllocationID integer PRIMARY KEY, AllocationDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdThresholdPriceLists (ThresholdID integer PRIMARY KEY, ThresholdDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdPublicAppointmentProposals (AppointmentVariantID integer PRIMARY KEY, VariantDesc varchar(255));
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('BaseProducts', 2, 1, 'dorrador.BusinessTasks.Base.Updates.Products', 'dorrador.BusinessTasks.Base.Updates.Products.ProductVariants', 'base/productvariants/table.xml', 'tdProductVariants', 'VariantID', 1, 1),
+  ('BaseProducts', 2, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/productvariants/table.xml', 'tdProductVariants', 'VariantID', 1, 1),
+  ('CostObjectiveAllocations', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'accounting/cost/costobjectiveallocations/table.xml', 'tdCostObjectiveAllocations', 'AllocationID', 1, 1),
+  ('CostObjectiveAllocations', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Accounting', 'dorrador.BusinessTasks.Base.Updates.Accounting.CostObjectiveAllocations', 'accounting/cost/costobjectiveallocations/table.xml', 'tdCostObjectiveAllocations', 'AllocationID', 1, 1),
+  ('AssetAccrualVariants', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetAccrualVariants_RangeValidation', 'accounting/assets/accrualvariants/table.xml', 'tdAssetAccrualVariants', 'AssetAccrualVariantID', 1, 1),
+  ('AssetAccrualVariants', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetAccrualVariants_TypeIntervalValidation', 'accounting/assets/accrualvariants/table.xml', 'tdAssetAccrualVariants', 'AssetAccrualVariantID', 1, 1),
+  ('AssetAccrualVariants', 0, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'accounting/assets/accrualvariants/table.xml', 'tdAssetAccrualVariants', 'AssetAccrualVariantID', 1, 1),
+  ('AssetBookingTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.AssetBookingTypes_SystemTypeValidation', 'accounting/assets/bookingtypes/table.xml', 'tdAssetBookingTypes', 'TypeID', 1, 1),
+  ('AssetBookingTypes', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'accounting/assets/bookingtypes/table.xml', 'tdAssetBookingTypes', 'TypeID', 1, 1),
+  ('SCShops', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'shopconnector/shops/table.xml', 'tdSCShops', 'ShopID', 1, 1),
+  ('SCShops', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.SCShops', 'shopconnector/shops/table.xml', 'tdSCShops', 'ShopID', 1, 1),
+  ('PublicAppointmentProposals', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/appointmentproposals/table.xml', 'tdPublicAppointmentProposals', 'AppointmentVariantID', 1, 1),
+  ('PublicAppointmentProposals', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.PublicAppointmentProposals', 'crm/appointmentproposals/table.xml', 'tdPublicAppointmentProposals', 'AppointmentVariantID', 1, 1),
+  ('ThresholdPriceLists', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/thresholdpricelists/table.xml', 'tdThresholdPriceLists', 'ThresholdID', 1, 1),
+  ('ThresholdPriceLists', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.ThresholdPriceLists', 'sales/thresholdpricelists/table.xml', 'tdThresholdPriceLists', 'ThresholdID', 1, 1),
+  ('SalesOrderContracts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/contracts/table.xml', 'tdSalesOrderContracts', 'ContractID', 1, 1),
+  ('SalesOrderContracts', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.LinkedContract', 'sales/contracts/table.xml', 'tdSalesOrderContracts', 'ContractID', 1, 1)
+ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES
+  ('Countries', 'Länder', 'Countries', -1), ('SalesAlternativePosTypes', 'Alternativpositionsarten', 'SalesAlternativePosTypes', -1),
+  ('Attributes', 'Attribute', 'Attributes', -1), ('AssetAccrualVariants', 'Abschreibungsvarianten', 'AssetAccrualVariants', -1),
+  ('AssetBookingTypes', 'Anlagenbuchungstypen', 'AssetBookingTypes', -1), ('SCShops', 'Shops', 'SCShops', -1),
+  ('ThresholdPriceLists', 'Schwellenpreislisten', 'ThresholdPriceLists', -1), ('SalesOrderContracts', 'Verträge', 'SalesOrderContracts', -1),
+  ('CostCenterAllocations', 'Kostenstellenumlagen', 'CostCenterAllocations', -1), ('CostObjectiveAllocations', 'Kostenträgerumlagen', 'CostObjectiveAllocations', -1),
+  ('PublicAppointmentProposals', 'Terminvorschläge', 'PublicAppointmentProposals', -1), ('TimeModelEntryReasons', 'Zeitmodellgründe', 'TimeModelEntryReasons', -1),
+  ('WebShopProductCatalogs', 'Artikelkataloge', 'WebShopProductCatalogs', -1)
 ON CONFLICT DO NOTHING;
 INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES
   ('ImpersonalAccounts', 'Sachkonten', 'ImpersonalAccounts', -1), ('DataViewTables', 'Datensichten', 'DataViewTables', -1),
@@ -3370,6 +3420,8 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderContracts (ContractID integer PRIMARY KEY
   PositionType integer NOT NULL DEFAULT 0, PreserveCustomer smallint NOT NULL DEFAULT 0, FactorCalcMode integer NOT NULL DEFAULT 0,
   AddHeadText text, OrderReferenceText varchar(255),
   ContractDesc varchar(255), Representative integer, CancelDate timestamp, DocumentsReceived timestamp, DocumentsSent timestamp, MemoText text, ChangeDate timestamp, ChangeUser varchar(50), OrderDate timestamp);
+-- 101 LinkedContract: the contract a contract is linked to (the contract dialog, issue 35).
+ALTER TABLE tdSalesOrderContracts ADD COLUMN IF NOT EXISTS LinkedContractID integer NOT NULL DEFAULT 0;
 -- The contract run: a contract's order rows (order type, the term's interval: value, type, standard
 -- interval, split orders), its pauses, the batches of a run and each order's result.
 CREATE TABLE IF NOT EXISTS tdSalesOrderContractTerms (TermID integer PRIMARY KEY, TermDesc varchar(100), IntervallValue integer NOT NULL DEFAULT 0,
@@ -4587,8 +4639,9 @@ CREATE TABLE IF NOT EXISTS tdWebShopImageReference (ImageID integer PRIMARY KEY,
 CREATE TABLE IF NOT EXISTS tdWebShopProperties (WebShopID integer, ShopProperty integer, ShopValue varchar(255), ShopValue2 varchar(255), PRIMARY KEY (WebShopID, ShopProperty));
 CREATE TABLE IF NOT EXISTS tdWebShopContentCatalogs (WebshopID integer, Type integer, ColumnID integer, RowID integer);
 INSERT INTO tdWebshop (WebshopID) VALUES (1) ON CONFLICT DO NOTHING;
-INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
-  ('WebShopProductCatalogs', 0, 1, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopProductCatalogs') ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('WebShopProductCatalogs', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'webportal/productcatalogs/table.xml', 'tdProductCatalogs', 'CatalogID', 1, 1),
+  ('WebShopProductCatalogs', 0, 2, 'dorrador.BusinessTasks.Base.Updates.BaseData', 'dorrador.BusinessTasks.Base.Updates.BaseData.WebShopProductCatalogs', 'webportal/productcatalogs/table.xml', 'tdProductCatalogs', 'CatalogID', 1, 1) ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 089 BusinessTasks.Base.ExchangeConnector: the Exchange connections (one per mailbox and data

@@ -37,20 +37,42 @@ namespace dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate
 		/// <summary>
 		/// The save of a dialog page: runs the plug-ins that tsBaseEditUpdates names for the
 		/// edit and page (BusinessComponent = assembly, BusinessTask = class) in UpdateIndex order,
-		/// until one refuses.
+		/// inside one transaction: the first that refuses rolls back what the ones before it wrote.
+		/// An edit and page that no row names is refused.
 		/// </summary>
 		public static bool gbBaseUpdate(ClientInfo oClientInfo, BaseUpdateInfo oUpdate)
 		{
 			Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "BusinessComponent,BusinessTask", "tsBaseEditUpdates",
 				"BaseEditName=" + DataTools.gsStr2Sql(oUpdate.sEditName) + " AND PageIndex=" + oUpdate.lPageIndex, "", "UpdateIndex",
 				Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-			while (!rs.EOF)
+			if (rs.EOF)
 			{
-				var oPlugIn = (IBaseUpdate)BasicFunctions.CreateObject(rs["BusinessComponent"].sValue, rs["BusinessTask"].sValue);
-				if (!oPlugIn.gbBaseUpdate(oClientInfo, oUpdate)) return false;
-				rs.MoveNext();
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Interner Fehler beim Speichern (keine Speicherroutine für diesen Dialog) !") + " (" + oUpdate.sEditName + ")");
+				return false;
 			}
-			return true;
+			oClientInfo.oDataConn.gbBeginTrans(oClientInfo);
+			try
+			{
+				while (!rs.EOF)
+				{
+					var oPlugIn = (IBaseUpdate)BasicFunctions.CreateObject(rs["BusinessComponent"].sValue, rs["BusinessTask"].sValue);
+					if (!oPlugIn.gbBaseUpdate(oClientInfo, oUpdate))
+					{
+						oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
+						// A plug-in that refuses without a reason is named in the answer.
+						if (oClientInfo.oErrors.lCount() == 0)
+							oClientInfo.oErrors.bAdd(gsGetUpdateErrorMessage(oClientInfo, oUpdate.sEditName, rs["BusinessTask"].sValue));
+						return false;
+					}
+					rs.MoveNext();
+				}
+				return oClientInfo.oDataConn.gbCommitTrans(oClientInfo);
+			}
+			catch
+			{
+				if (oClientInfo.oDataConn.get_gbInTrans(oClientInfo)) oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
+				throw;
+			}
 		}
 
 		/// <summary>The message of a save into sTable that failed with sMsg.</summary>
