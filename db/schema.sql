@@ -923,6 +923,8 @@ $$;
 
 INSERT INTO tdDimensionTypes (DimensionTypeID, DimensionTypeDesc, IsSerialNumber) VALUES (3, 'Seriennummer', -1);
 INSERT INTO tdDimensions (DimensionID, DimensionName, DimensionType, Mandetory, DimensionFormat) VALUES (3, 'Seriennummer', 3, 0, 'SN-####');
+-- The dimension dialog numbers a new dimension after these (issue 35).
+INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdDimensions', 3) ON CONFLICT (TableName) DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, BaseDecimals) VALUES (9541, 'P-9541', 'Stk', 0);
 
 -- ---------------------------------------------------------------------------------------------

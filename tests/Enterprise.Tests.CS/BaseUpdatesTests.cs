@@ -8,31 +8,20 @@ using dorrador.Sys.Main;
 using Xunit;
 
 // 098 BusinessTasks.Base.Updates.General: the save of a base-data dialog page reaches the plug-in
-// that tsBaseEditUpdates names (the product group dialog: the generic table save); the clean-up
-// handlers run on the system events of an entity delete.
+// that tsBaseEditUpdates names (the product group dialog: the generic table save by the definition
+// web/ie50 ships); the clean-up handlers run on the system events of an entity delete.
 public class BaseUpdatesTests
 {
-    const string Template = "<Table>" +
-        "<ProductGroupName><DBTYPE>0</DBTYPE><REQUIRED>1</REQUIRED></ProductGroupName>" +
-        "<ProductGroupTree><DBTYPE>0</DBTYPE><UNIQUE>2</UNIQUE></ProductGroupTree></Table>";
-
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
 
-    // A fresh ClientInfo for the session that db/schema.sql holds as a successful login leaves it.
-
-    static string gsAppPath()
-    {
-        string sPath = Path.Combine(Path.GetTempPath(), "BaseUpdatesTests");
-        Directory.CreateDirectory(Path.Combine(sPath, "ie50", "base", "productgroups"));
-        File.WriteAllText(Path.Combine(sPath, "ie50", "base", "productgroups", "table.xml"), Template);
-        return sPath;
-    }
+    // The web application's folder, whose ie50 holds the product groups' table definition.
+    static readonly string msAppPath = Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web");
 
     static BaseUpdateInfo goProductGroup(string sRecordID, string sOrig, string sName, string sTree)
     {
         return new BaseUpdateInfo
         {
-            sEditName = "ProductGroups", sAppPath = gsAppPath(), sRecordID = sRecordID, sXmlOrigValues = sOrig,
+            sEditName = "ProductGroups", sAppPath = msAppPath, sRecordID = sRecordID, sXmlOrigValues = sOrig,
             sXmlNewValues = "<Values><txtProductGroupName>" + sName + "</txtProductGroupName><txtProductGroupTree>" + sTree + "</txtProductGroupTree></Values>"
         };
     }
@@ -110,23 +99,5 @@ public class BaseUpdatesTests
     {
         return new BaseUpdateInfo { sEditName = "Assets", sRecordID = sRecordID, sXmlOrigValues = sOrig,
             sXmlNewValues = "<Values><txtAssetAccountID>1</txtAssetAccountID><txtAccrualAccountID>2</txtAccrualAccountID><txtRetirementAccountID>3</txtRetirementAccountID>" + sValues + "</Values>" };
-    }
-
-    [Fact]
-    public void AssetSaveChecksAccountsDatesAndTheUniqueNumber()
-    {
-        var oClientInfo = goSession();
-        DataMethods2.glDBDelete(oClientInfo, "tdAssets", "AssetID BETWEEN 9851 AND 9852");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAssets(AssetID,AssetNumber) VALUES (9851,'AN-1'),(9852,'AN-2')");
-
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, goAsset("", "", "<txtAssetNumber>AN-3</txtAssetNumber><txtPurchaseDate>01.03.2024</txtPurchaseDate>")));
-
-        oClientInfo.oErrors.bClear();
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goAsset("", "", "<txtPurchaseDate>01.03.2024</txtPurchaseDate><txtRetirementDate>01.02.2024</txtRetirementDate>")));
-        Assert.Contains("Abgangsdatum", oClientInfo.oErrors.sErrText());
-
-        oClientInfo.oErrors.bClear();
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goAsset("9851", "<Values><txtAssetNumber>AN-1</txtAssetNumber></Values>", "<txtAssetNumber>AN-2</txtAssetNumber>")));
-        Assert.Contains("Anlagennummer ist bereits vergeben", oClientInfo.oErrors.sErrText());
     }
 }

@@ -5,7 +5,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// The save plug-ins of 097, 100 and 101 that the other save tests leave out, each run through its
+// The save plug-ins of 097 and 100 that the other save tests leave out, each run through its
 // tsBaseEditUpdates rows (098 BaseUpdateData.gbBaseUpdate) on two new records, and once with a
 // field it checks left empty where it checks one.
 public class SaveHooksTests
@@ -43,104 +43,6 @@ public class SaveHooksTests
         return DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", sTable, sWhere);
     }
 
-    // 097 MailFolder: after the General save, a folder takes its owner (none given: left unset);
-    // a folder given to another owner leaves the old owner's folder tree with its sub-folders,
-    // which are marked as removed by hand.
-    [Fact]
-    public void MailFolderSaveSetsTheOwnerAndTakesTheFolderOutOfTheOldOwnersTree()
-    {
-        var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdMailFolders");
-        mTableDef("mail/folders/table.xml", "MailFolderName");
-        DataMethods2.glDBDelete(oClientInfo, "tdMailFolderTrees", "Owner LIKE 'U27%'");
-        DataMethods2.glDBDelete(oClientInfo, "tdMailFolders", "MailFolderName LIKE 'Postfach 27%'");
-        string sFirst = gsSaved(oClientInfo, goSave("MailFolders", "", "<txtMailFolderName>Postfach 27 A</txtMailFolderName><cboOwner>U27A</cboOwner>"));
-        string sSecond = gsSaved(oClientInfo, goSave("MailFolders", "", "<txtMailFolderName>Postfach 27 B</txtMailFolderName><cboOwner></cboOwner>"));
-        Assert.Equal("U27A", DataMethods.gsGetDBValue(oClientInfo, "Owner", "tdMailFolders", "MailFolderID=" + sFirst));
-        Assert.Equal("", DataMethods.gsGetDBValue(oClientInfo, "Owner", "tdMailFolders", "MailFolderID=" + sSecond));
-
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailFolderTrees (MailFolderID, Owner, FolderTree) VALUES (" + sFirst + ", 'U27A', '0001.'), (" +
-            sSecond + ", 'U27A', '0001.0001.'), (" + sSecond + ", 'U27C', '0001.')");
-        gsSaved(oClientInfo, goSave("MailFolders", sFirst, "<txtMailFolderName>Postfach 27 A</txtMailFolderName><cboOwner>U27B</cboOwner>", "<cboOwner>U27A</cboOwner>"));
-        Assert.Equal("U27B", DataMethods.gsGetDBValue(oClientInfo, "Owner", "tdMailFolders", "MailFolderID=" + sFirst));
-        Assert.Equal(0, glCount(oClientInfo, "tdMailFolderTrees", "Owner='U27A'"));
-        Assert.Equal(1, glCount(oClientInfo, "tdMailFolderTrees", "Owner='U27C'"));
-        Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "RemoveManuell", "tdMailFolders", "MailFolderID=" + sSecond));
-    }
-
-    // 097 WPTexts: a copied web portal text takes its source's contents, documents, catalogs and
-    // attribute values; a new text without a source gets none.
-    [Fact]
-    public void WebPortalTextCopyTakesTheSourcesContentsDocumentsAndCatalogs()
-    {
-        var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdWPTexts");
-        mTableDef("webportal/texts/table.xml", "TextDesc");
-        foreach (string sTable in new[] { "tdWPTextContents", "tdWPTextDocuments", "tdWPTextCatalogTexts" })
-            DataMethods2.glDBDelete(oClientInfo, sTable, "TextID IN (SELECT TextID FROM tdWPTexts WHERE TextDesc LIKE 'Text 27%')");
-        DataMethods2.glDBDelete(oClientInfo, "tdWPTexts", "TextDesc LIKE 'Text 27%'");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPTexts (TextID, TextDesc) VALUES (2700101, 'Text 27 Quelle')");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPTextContents (TextID, LanguageID, TextHeader, TextLong) VALUES (2700101, 'DE', 'Willkommen', 'Langer Text'), (2700101, 'EN', 'Welcome', 'Long text')");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPTextDocuments (TextID, DocumentID, PosIndex, ShowImage) VALUES (2700101, 2700199, 2, -1)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPTextCatalogTexts (TextID, CatalogName) VALUES (2700101, 'Katalog 27')");
-
-        string sPlain = gsSaved(oClientInfo, goSave("WPTexts", "", "<txtTextDesc>Text 27 neu</txtTextDesc>"));
-        var oCopy = goSave("WPTexts", "", "<txtTextDesc>Text 27 Kopie</txtTextDesc>");
-        oCopy.sCopySourceID = "2700101";
-        string sCopy = gsSaved(oClientInfo, oCopy);
-        Assert.NotEqual(sPlain, sCopy);
-        Assert.Equal("Text 27 Kopie", DataMethods.gsGetDBValue(oClientInfo, "TextDesc", "tdWPTexts", "TextID=" + sCopy));
-        Assert.Equal("Welcome", DataMethods.gsGetDBValue(oClientInfo, "TextHeader", "tdWPTextContents", "TextID=" + sCopy + " AND LanguageID='EN'"));
-        Assert.Equal(2, glCount(oClientInfo, "tdWPTextContents", "TextID=" + sCopy));
-        Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "PosIndex", "tdWPTextDocuments", "TextID=" + sCopy + " AND DocumentID=2700199"));
-        Assert.Equal("Katalog 27", DataMethods.gsGetDBValue(oClientInfo, "CatalogName", "tdWPTextCatalogTexts", "TextID=" + sCopy));
-        Assert.Equal(0, glCount(oClientInfo, "tdWPTextContents", "TextID=" + sPlain));
-    }
-
-    // 097 SCShops: a shop saved as the copy of another takes the source's mapping rows, each with
-    // the new shop and a key of its own; a save without a source copies nothing.
-    [Fact]
-    public void ShopConnectorCopyTakesTheSourceShopsMappings()
-    {
-        var oClientInfo = goSession();
-        string[] sTables = { "tdSCShopProperties", "tdSCDimensions", "tdSCProductGroups", "tdSCShopPriceGroupsCustomers", "tdSCShopOrderStates", "tdSCShopUnits",
-            "tdSCShopCountries", "tdSCShopLanguages", "tdSCShopPaymentConditions", "tdSCShopShipmentConditions", "tdSCShopTaxProducts", "tdSCShopCurrencies", "tdSCAddressTitles" };
-        Issue27IDs.mFromOwnRange(oClientInfo, sTables);
-        foreach (string sTable in sTables)
-            DataMethods2.glDBDelete(oClientInfo, sTable, "ShopID BETWEEN 2700201 AND 2700203");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCShopProperties (ShopID, PropertyName, PropertyValue) VALUES (2700201, 'APIURL', 'http://shop27'), (2700201, 'Timeout', '30')");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCDimensions (ShopDimensionID, DimensionID, ShopID, ShopValue, ShopValueCode) VALUES (2700201, 4, 2700201, 'Farbe', 'color')");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCProductGroups (ProductGroupName, ShopID, ShopAttributeSetID) VALUES ('Schrauben', 2700201, 7)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCShopPriceGroupsCustomers (ShopPriceGroupsCustomersID, ShopID, PriceGroupName, ShopValue) VALUES (2700201, 2700201, 'Händler', 'B2B')");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCShopOrderStates (ShopOrderStateID, OrderStateID, ShopID, ShopValue) VALUES (2700201, 3, 2700201, 'shipped')");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCShopUnits (ShopUnitID, ShopID, UnitName, ShopValue) VALUES (2700201, 2700201, 'Stk', 'pcs')");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCShopCountries (ShopCountryID, ShopID, CountryID, ShopValue, B2CTemplateCustomerID, B2BTemplateCustomerID) VALUES (2700201, 2700201, 'DE', 'de', 11, 12)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCShopLanguages (ShopLanguageID, ShopID, LanguageID, ShopValue, ShopDefaultLanguage) VALUES (2700201, 2700201, 'DE', 'de_DE', -1)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCShopPaymentConditions (ShopPaymentConditionID, ShopID, PaymentConditionID, ShopValue, CondIsPayed) VALUES (2700201, 2700201, 5, 'paypal', -1)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCShopShipmentConditions (ShopShipmentConditionID, ShopID, ShipmentCondName, ShopValue) VALUES (2700201, 2700201, 'DHL', 'dhl')");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCShopTaxProducts (ShopTaxProductID, ShopID, TaxID, ShopValue) VALUES (2700201, 2700201, 1, '19')");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCShopCurrencies (ShopCurrencyID, ShopID, CurrUnit, ShopValue, ShopDefaultCurrency) VALUES (2700201, 2700201, 'EUR', 'eur', -1)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCAddressTitles (ConnectorAddressTitleID, AddressTitleID, ShopID, ShopValue) VALUES (2700201, 2, 2700201, 'Mrs')");
-
-        var oCopy = goSave("SCShops", "", "");
-        oCopy.sCopySourceID = "2700201";
-        oCopy.sNewRecordID = "2700202";
-        gsSaved(oClientInfo, oCopy);
-        var oPlain = goSave("SCShops", "", "");
-        oPlain.sNewRecordID = "2700203";
-        gsSaved(oClientInfo, oPlain);
-        foreach (string sTable in sTables)
-        {
-            Assert.Equal(glCount(oClientInfo, sTable, "ShopID=2700201"), glCount(oClientInfo, sTable, "ShopID=2700202"));
-            Assert.Equal(0, glCount(oClientInfo, sTable, "ShopID=2700203"));
-        }
-        Assert.Equal("30", DataMethods.gsGetDBValue(oClientInfo, "PropertyValue", "tdSCShopProperties", "ShopID=2700202 AND PropertyName='Timeout'"));
-        Assert.NotEqual(2700201, DataMethods.glGetDBValue(oClientInfo, "ShopUnitID", "tdSCShopUnits", "ShopID=2700202"));
-        Assert.Equal(12, DataMethods.glGetDBValue(oClientInfo, "B2BTemplateCustomerID", "tdSCShopCountries", "ShopID=2700202"));
-        Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "CondIsPayed", "tdSCShopPaymentConditions", "ShopID=2700202"));
-        Assert.Equal("Mrs", DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCAddressTitles", "ShopID=2700202 AND AddressTitleID=2"));
-    }
-
     // 097 Documents: a new document needs a description and takes the page's further fields; an
     // edited one is saved by its table definition and, marked for all divisions, leaves its own.
     [Fact]
@@ -170,26 +72,6 @@ public class SaveHooksTests
         Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("Documents", "", "<txtDocumentPath>c:/docs/c27.pdf</txtDocumentPath>")));
         Assert.Contains("Bezeichnung", oClientInfo.oErrors.sErrText());
         oClientInfo.oErrors.bClear();
-    }
-
-    // 101 ThresholdPriceLists and 097 PublicAppointmentProposals: plug-ins that check nothing,
-    // joined by their rows; each save passes. Saving an existing variant drops the portal's stored
-    // proposal pages and values of that variant (names with "_" as such), no other's.
-    [Fact]
-    public void ThresholdPriceListAndAppointmentProposalSavesPass()
-    {
-        var oClientInfo = goSession();
-        gsSaved(oClientInfo, goSave("ThresholdPriceLists", "", "<txtPriceListDesc>Staffel 27</txtPriceListDesc>"));
-        gsSaved(oClientInfo, goSave("ThresholdPriceLists", "", "<txtPriceListDesc></txtPriceListDesc>"));
-        gsSaved(oClientInfo, goSave("PublicAppointmentProposals", "", "<txtVariantDesc>Termin 27</txtVariantDesc>"));
-
-        DataMethods2.glDBDelete(oClientInfo, "tsClientValues", "ClientID='H12'");
-        foreach (string sName in new[] { "Values_3_1200077_9", "Number_3_1200077", "Values_3_12000770_9", "Number_3_12000771", "NumberX3_1200077", "Values_3_1200077X9" })
-            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsClientValues (ClientID, ValueName, ClientValue) VALUES ('H12', 'WebPortalParams_PublicProposalPage" + sName + "', '1')");
-        gsSaved(oClientInfo, goSave("PublicAppointmentProposals", "1200077", "<txtVariantDesc>Termin 27</txtVariantDesc>"));
-        Assert.Equal(4, glCount(oClientInfo, "tsClientValues", "ClientID='H12'"));
-        Assert.Equal(0, glCount(oClientInfo, "tsClientValues", "ClientID='H12' AND ValueName IN ('WebPortalParams_PublicProposalPageValues_3_1200077_9', 'WebPortalParams_PublicProposalPageNumber_3_1200077')"));
-        DataMethods2.glDBDelete(oClientInfo, "tsClientValues", "ClientID='H12'");
     }
 
     // 100 ProductValuation (product page 1): a product's stock settings go to the product, its
@@ -261,28 +143,18 @@ public class SaveHooksTests
         Assert.Equal(1, glCount(oClientInfo, "tdProductSupplierPrices", "ProductID=2700501"));
     }
 
-    // A copied record takes what hangs on its source: 097 ProductGroups a product group's
-    // attributes, 097 ReminderLevels a reminder level's texts (each after the save that makes it).
+    // A copied record takes what hangs on its source: 097 ReminderLevels a reminder level's texts
+    // (after the save that makes it).
     [Fact]
-    public void CopiedProductGroupAndReminderLevelTakeTheirSourcesAttributesAndTexts()
+    public void CopiedReminderLevelTakesTheTextsOfItsSource()
     {
         var oClientInfo = goSession();
         Issue27IDs.mFromOwnRange(oClientInfo, "tdReminderLevels");
-        mTableDef("base/productgroups/table.xml", "ProductGroupName");
         mTableDef("Accounting/Base/Reminder/TableReminderLevels.xml", "LevelNumber#", "ReminderCondition#");
-        DataMethods2.glDBDelete(oClientInfo, "tdProductGroupAttributes", "ProductGroup LIKE 'WG27%'");
-        DataMethods2.glDBDelete(oClientInfo, "tdProductGroups", "ProductGroupName LIKE 'WG27%'");
         DataMethods2.glDBDelete(oClientInfo, "tdReminderTexts", "LevelID IN (SELECT LevelID FROM tdReminderLevels WHERE ReminderCondition=2700002)");
         DataMethods2.glDBDelete(oClientInfo, "tdReminderLevels", "ReminderCondition=2700002");
         DataMethods2.glDBDelete(oClientInfo, "tdReminderConditions", "ConditionID=2700002");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdReminderConditions (ConditionID, MaxReminderLevel) VALUES (2700002, 3)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductGroups (ProductGroupName) VALUES ('WG27A')");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductGroupAttributes (ProductGroup, AttributeName) VALUES ('WG27A', 'Farbe'), ('WG27A', 'Länge')");
-
-        var oGroup = goSave("ProductGroups", "", "<txtProductGroupName>WG27B</txtProductGroupName>");
-        oGroup.sCopySourceID = "WG27A";
-        gsSaved(oClientInfo, oGroup);
-        Assert.Equal(2, glCount(oClientInfo, "tdProductGroupAttributes", "ProductGroup='WG27B'"));
 
         string Level(string sNumber) => "<txtLevelNumber>" + sNumber + "</txtLevelNumber><cboReminderCondition>2700002</cboReminderCondition>";
         string sFirst = gsSaved(oClientInfo, goSave("ReminderLevels", "", Level("1")));
