@@ -728,4 +728,27 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBDelete(oClientInfo, "tdProductGroupAttributes", "ProductGroup LIKE 'WG35%'");
         DataMethods2.glDBDelete(oClientInfo, "tdProductGroups", "ProductGroupName LIKE 'WG35%'");
     }
+
+    // 100 ProductVariants (BaseProducts page 2) before the General save of the variant: with
+    // CheckEAN, a variant's EAN number may not be one a product holds (the save undone); a new
+    // variant's own number passes the check.
+    [Fact]
+    public void VariantPageRefusesAnEANNumberAProductHolds()
+    {
+        var oClientInfo = goSession();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdProductVariants");
+        int lCheckEAN = GeneralProperties.glGetGeneralProperty(oClientInfo, "CheckEAN");
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", -1);
+        DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductID=3500001");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, EANNumber) VALUES (3500001, 'P35-E', '4000000035001')");
+        const string Variant = "<txtProductID>9561</txtProductID><txtVariantDesc>rot/M 35</txtVariantDesc><txtEANNumber>{0}</txtEANNumber>";
+        string sVariant = gsSaved("BaseProducts", string.Format(Variant, "4000000035009"), lPage: 2);
+        Assert.Equal("4000000035009", DataMethods.gsGetDBValue(oClientInfo, "EANNumber", "tdProductVariants", "VariantID=" + sVariant));
+        mRefused("4000000035001", "BaseProducts", string.Format(Variant, "4000000035001"), sVariant, string.Format(Variant, "4000000035009"), 2);
+        Assert.Equal("4000000035009", DataMethods.gsGetDBValue(oClientInfo, "EANNumber", "tdProductVariants", "VariantID=" + sVariant));
+        mRefused("4000000035001", "BaseProducts", string.Format(Variant, "4000000035001"), lPage: 2);
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", lCheckEAN);
+        DataMethods2.glDBDelete(oClientInfo, "tdProductVariants", "VariantDesc='rot/M 35'");
+        DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductID=3500001");
+    }
 }

@@ -51,7 +51,7 @@ public class ProductSavesTests
     }
 
     // With CheckEAN, an EAN number is given once: the product page (ProductMain) refuses one that
-    // a variant or product holds, the variants page (ProductVariants) one that a product holds.
+    // a variant or product holds.
     [Fact]
     public void ProductAndVariantPagesRefuseAnEANNumberGivenElsewhere()
     {
@@ -69,14 +69,6 @@ public class ProductSavesTests
         Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, goSave("", "", "<txtProductNumber>P27-E3</txtProductNumber><txtEANNumber>4000000027009</txtEANNumber>")));
         Assert.Contains("(Varianten)", oClientInfo.oErrors.sErrText());
 
-        oClientInfo.oErrors.bClear();
-        var oVariant = new BaseUpdateInfo { sEditName = "BaseProducts", lPageIndex = 2, sRecordID = "2700001", sXmlOrigValues = "<DlgParams/>",
-            sXmlNewValues = "<DlgParams><txtProductID>9561</txtProductID><txtEANNumber>4000000027001</txtEANNumber></DlgParams>" };
-        Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, oVariant));
-        Assert.Contains("4000000027001", oClientInfo.oErrors.sErrText());
-        oClientInfo.oErrors.bClear();
-        oVariant.sXmlNewValues = "<DlgParams><txtProductID>9561</txtProductID><txtEANNumber>4000000027009</txtEANNumber></DlgParams>";
-        Assert.True(BaseUpdateData.gbBaseUpdate(oClientInfo, oVariant), oClientInfo.oErrors.sErrText());
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", 0);
         DataMethods2.glDBDelete(oClientInfo, "tdProductVariants", "VariantID=2700001");
     }
