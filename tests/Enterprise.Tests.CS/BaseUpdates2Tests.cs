@@ -7,7 +7,7 @@ using dorrador.Sys.DataConnection;
 using dorrador.Sys.Main;
 using Xunit;
 
-// 019, 020, 021, 022, 094, 097, 101 BusinessTasks.Base.Updates.*: the save of a base-data dialog
+// 020, 022 BusinessTasks.Base.Updates.*: the save of a base-data dialog
 // page reaches the plug-in that tsBaseEditUpdates names for it (BaseUpdateData.gbBaseUpdate of 098).
 public class BaseUpdates2Tests
 {
@@ -54,16 +54,6 @@ public class BaseUpdates2Tests
         // Without the required name the definition file refuses the insert.
         Assert.False(gbSave(oClientInfo, new BaseUpdateInfo { sEditName = "ComponentImportTemplates", sAppPath = sAppPath, sXmlNewValues = "<Values><TemplateName></TemplateName></Values>" }));
         Assert.Contains("TemplateName", oClientInfo.oErrors.sErrText());
-    }
-
-    const string UserDef = "<Table><UserName><DBTYPE>0</DBTYPE><REQUIRED>1</REQUIRED></UserName><UserDesc><DBTYPE>0</DBTYPE></UserDesc></Table>";
-
-    static void mDeleteUsers(ClientInfo oClientInfo)
-    {
-        foreach (string sTable in new[] { "tsUsers", "tsDatabaseUsers" }) DataMethods2.glDBDelete(oClientInfo, sTable, "UserInitials LIKE 'BA0%'");
-        DataMethods2.glDBDelete(oClientInfo, "tsUserDatabases", "UserID LIKE 'BA0%'");
-        DataMethods2.glDBDelete(oClientInfo, "tsUserGroupMembers", "MemberName LIKE 'BA0%'");
-        DataMethods2.glDBDelete(oClientInfo, "tsUserEditions", "UserName LIKE 'BA0%'");
     }
 
     [Fact]
