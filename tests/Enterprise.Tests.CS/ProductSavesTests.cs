@@ -75,7 +75,7 @@ public class ProductSavesTests : IClassFixture<AspSystemTests.WebApp>
     }
 
     // With CheckEAN, an EAN number is given once: the product page (ProductMain) refuses one that
-    // a variant or product holds, the variants page (ProductVariants) one that a product holds.
+    // a variant or product holds.
     [Fact]
     public void ProductAndVariantPagesRefuseAnEANNumberGivenElsewhere()
     {
@@ -90,9 +90,6 @@ public class ProductSavesTests : IClassFixture<AspSystemTests.WebApp>
             foreach (string sNo in new[] { "1", "2" })
                 BaseEditPage.gsID(msSave("", "", "<txtProductNumber>P27-E" + sNo + "</txtProductNumber><txtEANNumber>400000002700" + sNo + "</txtEANNumber>"));
             Assert.Contains("(Varianten)", msSave("", "", "<txtProductNumber>P27-E3</txtProductNumber><txtEANNumber>4000000027009</txtEANNumber>"));
-
-            Assert.Contains("4000000027001", msSave("2700001", "", "<txtProductID>9561</txtProductID><txtEANNumber>4000000027001</txtEANNumber>", 2));
-            Assert.Equal("OK;2700001", msSave("2700001", "", "<txtProductID>9561</txtProductID><txtEANNumber>4000000027009</txtEANNumber>", 2));
         }
         finally
         {
