@@ -440,7 +440,7 @@ CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, Product
 -- them (License.gbCreateClientInfo and gbSetClientInfoDatabase build the packed ClientInfo:
 -- tab-separated system, data and global connections, division, booking date, period, user,
 -- language, status 2 = connected, data source type 0 and version 70; Tools.gbLogin sets the
--- booking date to today and the period to today's, year * 1000 + month without a tdPeriods row).
+-- booking date to today and the period to today's, the tdPeriods row whose dates hold it).
 -- The administrator's password is "admin" (UserPwd's hash of it).
 -- ---------------------------------------------------------------------------------------------
 INSERT INTO tsDatabases (DatabaseName, ServerName, DBName) VALUES ('enterprise', 'pgsql:127.0.0.1', 'enterprise');
@@ -776,6 +776,10 @@ CREATE TABLE IF NOT EXISTS tdAssetAccrualVariants (AssetAccrualVariantID integer
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdPeriods (Period integer PRIMARY KEY, PeriodDesc varchar(50), StartDate timestamp, EndDate timestamp,
   PeriodClosed smallint NOT NULL DEFAULT 0, PeriodLocked smallint NOT NULL DEFAULT 0);
+-- The months of last, this and next year as periods (year * 1000 + month), the seeded session's among them.
+INSERT INTO tdPeriods (Period, StartDate, EndDate)
+SELECT (EXTRACT(YEAR FROM d) * 1000 + EXTRACT(MONTH FROM d))::integer, d, d + interval '1 month' - interval '1 day'
+FROM generate_series(date_trunc('year', CURRENT_DATE) - interval '1 year', date_trunc('year', CURRENT_DATE) + interval '23 months', interval '1 month') d;
 CREATE TABLE IF NOT EXISTS tsUserPreferences (Preference varchar(255), UserName varchar(50), PrefValue text, PRIMARY KEY (Preference, UserName));
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Name1 varchar(100);
 CREATE TABLE IF NOT EXISTS tdSuppliers (SupplierID integer PRIMARY KEY, MatchcodeAdd varchar(100), ABCCategory varchar(10), PriceType integer NOT NULL DEFAULT 0,
@@ -3015,7 +3019,8 @@ CREATE TABLE IF NOT EXISTS tdBudgetSalesCustomers (CustomerID integer, DivisionN
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStatSalesCustomers (CustomerID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer, CombinationsMark smallint NOT NULL DEFAULT 0,
   Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Revenue numeric(19,4) NOT NULL DEFAULT 0);
-INSERT INTO tdPeriods (Period) SELECT 2024000 + m FROM generate_series(1, 12) m ON CONFLICT DO NOTHING;
+INSERT INTO tdPeriods (Period, StartDate, EndDate) SELECT 2024000 + m, make_date(2024, m, 1), make_date(2024, m, 1) + interval '1 month' - interval '1 day'
+  FROM generate_series(1, 12) m ON CONFLICT DO NOTHING;
 INSERT INTO tdStatSalesCustomers (CustomerID, SalesPeriod, Turnover) VALUES (12212, 2023003, 750) ON CONFLICT DO NOTHING;
 -- 087: the staged addresses of the import, the columns of the addresses and contacts it creates,
 -- and the fields an imported address is matched on (Name1 and PostalCode).
@@ -6104,7 +6109,8 @@ END $$;
 -- Report data of the year 2019 (issue 26's tests): products 2600011/2600012 of group G26, bought from
 -- suppliers 2600001/2600002 (group L26) and sold to customers 12211/12212; the first sales
 -- position was delivered in two colour variants.
-INSERT INTO tdPeriods (Period, PeriodDesc) SELECT 2019000 + m, 'Periode ' || m FROM generate_series(1, 12) m ON CONFLICT DO NOTHING;
+INSERT INTO tdPeriods (Period, PeriodDesc, StartDate, EndDate) SELECT 2019000 + m, 'Periode ' || m, make_date(2019, m, 1),
+  make_date(2019, m, 1) + interval '1 month' - interval '1 day' FROM generate_series(1, 12) m ON CONFLICT DO NOTHING;
 INSERT INTO tdProductGroups (ProductGroupName, ProductGroupTree, ProductGroupDesc) VALUES ('G26', '26', 'Gruppe 26') ON CONFLICT DO NOTHING;
 INSERT INTO tdSupplierGroups (SupplierGroupName, SupplierGroupTree, SupplierGroupDesc) VALUES ('L26', '26', 'Lieferanten 26') ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, Name1, ProductGroup, BaseUnit) VALUES (2600011, 'P-26011', 'Kabel', 'Kabel', 'G26', 'Stk'),

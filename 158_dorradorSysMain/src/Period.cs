@@ -12,27 +12,25 @@ namespace dorrador.Sys.Main
     {
         /// <summary>
         /// First (bStart) or, by default, last day of the period; without a tdPeriods row the
-        /// calendar month of the period number.
+        /// calendar month of the period number; no date for period 0 (no period).
         /// </summary>
         public static DateTime gdtPeriod2Date(ClientInfo oClientInfo, int lPeriod, bool bStart = false)
         {
             DateTime dtDate = DataMethods.gdtGetDBValuePQ(oClientInfo, bStart ? "StartDate" : "EndDate", "tdPeriods", "Period=@Period",
                 new QueryParams("Period", lPeriod), DateTime.MinValue);
-            if (dtDate != DateTime.MinValue) return dtDate;
+            if (dtDate != DateTime.MinValue || lPeriod < 1000) return dtDate;
             int lMonth = Math.Min(Math.Max(lPeriod % 1000, 1), 12);
             DateTime dtFirst = new DateTime(lPeriod / 1000, lMonth, 1);
             return bStart ? dtFirst : dtFirst.AddMonths(1).AddDays(-1);
         }
 
         /// <summary>
-        /// The period whose dates hold dtDate; without such a row year * 1000 + month.
+        /// The period whose dates hold dtDate; 0 when no period holds it.
         /// </summary>
         public static int glDate2Period(ClientInfo oClientInfo, DateTime dtDate)
         {
-            int lPeriod = DataMethods.glGetDBValuePQ(oClientInfo, "MIN(Period)", "tdPeriods", "StartDate<=@Date AND EndDate>=@Date",
+            return DataMethods.glGetDBValuePQ(oClientInfo, "MIN(Period)", "tdPeriods", "StartDate<=@Date AND EndDate>=@Date",
                 new QueryParams("Date", dtDate.Date), 0);
-            if (lPeriod != 0) return lPeriod;
-            return dtDate.Year * 1000 + dtDate.Month;
         }
 
         public static bool gbPeriodClosed(ClientInfo oClientInfo, int lPeriod)

@@ -50,7 +50,8 @@ public class ReportRows26CRM125126Tests
     {
         var oClientInfo = goSession();
         mExec(oClientInfo, sRemoveSales,
-            "INSERT INTO tdPeriods (Period) SELECT 2033000 + m FROM generate_series(1, 12) m ON CONFLICT DO NOTHING",
+            "INSERT INTO tdPeriods (Period, StartDate, EndDate) SELECT 2033000 + m, make_date(2033, m, 1), make_date(2033, m, 1) + interval '1 month' - interval '1 day'" +
+            " FROM generate_series(1, 12) m ON CONFLICT DO NOTHING",
             "INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, City) VALUES (2612501, 'A-12501', 'Vertreter Eins', 'Kiel'), " +
             "(2612502, 'A-12502', 'Vertreter Zwei', 'Kiel'), (2612511, 'A-12511', 'Kunde Eins', 'Kiel'), (2612512, 'A-12512', 'Kunde Zwei', 'Husum')",
             "INSERT INTO tdRepresentativeGroups VALUES ('RG125', 'RG125', 'Gruppe 125')",

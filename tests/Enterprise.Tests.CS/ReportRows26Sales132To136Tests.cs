@@ -34,7 +34,8 @@ public class ReportRows26Sales132To136Tests
     {
         mRemoveSalesStat(oClientInfo);
         mExecute(oClientInfo,
-            "INSERT INTO tdPeriods (Period, PeriodDesc) SELECT 2036000 + m, 'Periode ' || m FROM generate_series(1, 12) m ON CONFLICT DO NOTHING",
+            "INSERT INTO tdPeriods (Period, PeriodDesc, StartDate, EndDate) SELECT 2036000 + m, 'Periode ' || m, make_date(2036, m, 1)," +
+            " make_date(2036, m, 1) + interval '1 month' - interval '1 day' FROM generate_series(1, 12) m ON CONFLICT DO NOTHING",
             "INSERT INTO tdCustomerGroups (CustomerGroupName, CustomerGroupTree, CustomerGroupDesc) VALUES ('KG2605A', '2605A', 'Kunden 2605 A'), ('KG2605B', '2605B', 'Kunden 2605 B') ON CONFLICT DO NOTHING",
             "INSERT INTO tdProductGroups (ProductGroupName, ProductGroupTree, ProductGroupDesc) VALUES ('PG2605', '2605', 'Gruppe 2605') ON CONFLICT DO NOTHING",
             "INSERT INTO tdAddresses (AddressID, Matchcode, Name1, City) VALUES (26050001, 'Kunde 2605 A', 'Kunde A GmbH', 'Lübeck'), (26050002, 'Kunde 2605 B', 'Kunde B KG', 'Rostock') ON CONFLICT DO NOTHING",
