@@ -2579,6 +2579,46 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
   ('CashBookTransfer', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookTransfer', 50),
   ('CashBookTransferUndo', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookTransferUndo', 50),
   ('AdjustmentBookingProcess', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.AdjustmentBookingProcess', 50);
+-- The payment of an open item assigned to a session position; a journal row's tax (CashBookFMS
+-- copies a row on a cash book's account into the cash book); a session's reference (the cash book).
+ALTER TABLE tdBookingSessionPosOpenItems ADD COLUMN IF NOT EXISTS PayedAmount numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CashDiscount numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TaxAmount numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdBookingSessions ADD COLUMN IF NOT EXISTS ReferenceID integer NOT NULL DEFAULT 0;
+-- Cash books (their ledger account; FMSBookingMode -1 none, 0 a ledger booking on the account is
+-- copied into the cash book, 1 the account takes no ledger bookings), their entries (BookingDirection
+-- 1 payout, 0 receipt; BookingPosID the session position of the transfer), templates and closed periods.
+CREATE TABLE IF NOT EXISTS tdCashBooks (CashBookID integer PRIMARY KEY, AccountID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0,
+  CurrUnit varchar(10), BookingPrefix varchar(20), FMSBookingMode integer NOT NULL DEFAULT -1);
+CREATE TABLE IF NOT EXISTS tdCashBookPos (PosID integer PRIMARY KEY, CashBookID integer, BookingPeriod integer, PosNumber varchar(20), BookingDate timestamp,
+  DocumentDate timestamp, DocumentNumber varchar(50), UserName varchar(50), TemplateID integer NOT NULL DEFAULT 0, BookingDirection integer NOT NULL DEFAULT 0,
+  BookingAmount numeric(19,4) NOT NULL DEFAULT 0, TaxKey integer NOT NULL DEFAULT 0, TaxAmount numeric(19,4) NOT NULL DEFAULT 0,
+  ContraAccountID integer NOT NULL DEFAULT 0, CostCenterID integer NOT NULL DEFAULT 0, CostObjectiveID integer NOT NULL DEFAULT 0,
+  BookingText varchar(255), BookingPosID integer, ErrorText text);
+CREATE TABLE IF NOT EXISTS tdCashBookTemplates (TemplateID integer PRIMARY KEY, TemplateDesc varchar(100), BookingTemplateID integer NOT NULL DEFAULT 0,
+  ContraAccountID integer NOT NULL DEFAULT 0, BookingDirection integer NOT NULL DEFAULT 0, TaxKey integer NOT NULL DEFAULT 0,
+  CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0, BookingText varchar(255));
+CREATE TABLE IF NOT EXISTS tdCashBookClose (CloseID integer PRIMARY KEY, CashBookID integer, Period integer, CashBookBalance numeric(19,4) NOT NULL DEFAULT 0,
+  CloseDate timestamp, UserName varchar(50), IsClosed smallint NOT NULL DEFAULT 0, UserNameReOpen varchar(50), ReOpenDate timestamp);
+-- The engine raises SessionPos/Process after a position is booked and SessionPos/UndoProcess before
+-- its bookings are removed.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('SessionPos', 'Process', 2, 1, 4, 'dorrador.BusinessTasks.Accounting.Tools.dll', 'dorrador.BusinessTasks.Accounting.Tools.CashBookFMS'),
+  ('SessionPos', 'UndoProcess', 1, 1, 4, 'dorrador.BusinessTasks.Accounting.Tools.dll', 'dorrador.BusinessTasks.Accounting.Tools.CashBookFMSUndo');
+-- Adjustment bookings: a position's adjustment periods, an account's adjustment account, the user's
+-- marked positions (tsTempGeneral: ID1 position, ID3 split, ID4 account, Value1 amount, Value2 and ID5
+-- what is booked already, ID2 -1 marked) and the log of each run (batch, main and sub bookings).
+ALTER TABLE tdBookingSessionPos ADD COLUMN IF NOT EXISTS PeriodAdjustmentFrom integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PeriodAdjustmentTo integer NOT NULL DEFAULT 0;
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS PeriodAdjustmentAccountID integer NOT NULL DEFAULT 0;
+ALTER TABLE tsTempGeneral ADD COLUMN IF NOT EXISTS ID3 integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ID4 integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ID5 integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Value2 numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdAdjustmentBookingBatches (BatchID integer PRIMARY KEY, DivisionNr integer, UserName varchar(50), CreationDate timestamp,
+  BasePeriod integer, BatchDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdAdjustmentBookingMainPos (PosID integer PRIMARY KEY, BatchID integer, SrcSessionPosID integer, SrcSplitID integer NOT NULL DEFAULT 0,
+  SrcAccountID integer, MainPeriod integer, MainBookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, MainSessionPosID integer);
+CREATE TABLE IF NOT EXISTS tdAdjustmentBookingSubPos (SubPosID integer PRIMARY KEY, MainPosID integer, BatchID integer, SubPeriod integer,
+  SubBookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, SubSessionPosID integer);
 -- 058 periodic bookings: recurring entry templates of a division (IntervalType 0 monthly to 4
 -- yearly from StartPeriod, until EndPeriod), their splits and cost allocations, and the journal of
 -- what each period booked into the session (setting BookingJournalIDPeriodicBooking).
@@ -4103,6 +4143,11 @@ CREATE TABLE IF NOT EXISTS tdLiquidityCalcValues (CalcID integer, PosID integer,
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('AccountingLiquidity', 'dorrador.BusinessTasks.Accounting.AccountingLiquidity', 'dorrador.BusinessTasks.Accounting.AccountingLiquidity.CalculationProcess', 50)
 ON CONFLICT DO NOTHING;
+-- Its method 22 (the journal of the favourite accounts of type 4) and its periodic values (PosTypeID 2:
+-- MethodID names the value, Interval -1 once, 0 day ... 5 year, from FirstDate to LastDate).
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS IsFavorite smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdLiquidityPeriodicValues (ID integer PRIMARY KEY, "interval" integer NOT NULL DEFAULT -1, FirstDate timestamp, LastDate timestamp,
+  "value" numeric(19,4) NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- 028 prospect registration: site type 28 (class 4) names the add-in; site 28 is its page
@@ -4469,6 +4514,13 @@ CREATE TABLE IF NOT EXISTS tdBankAccountImportRecords (BankRecordID integer PRIM
 CREATE TABLE IF NOT EXISTS tdBookingTexts (BookingTextID integer PRIMARY KEY, BookingText varchar(255));
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxCode integer, ADD COLUMN IF NOT EXISTS TaxKeySuggestion integer;
 CREATE TABLE IF NOT EXISTS tsImportFields (ImportType varchar(50), FieldName varchar(100));
+-- The record columns a bank import template may fill (054 glImportFormat keeps only these).
+INSERT INTO tsImportFields (ImportType, FieldName) VALUES ('BankRecord', 'FromName1'), ('BankRecord', 'FromName2'),
+  ('BankRecord', 'FromBankAccountNumber'), ('BankRecord', 'FromBankNumber'), ('BankRecord', 'FromBankIBAN'), ('BankRecord', 'CurrUnit'),
+  ('BankRecord', 'ValuePayed'), ('BankRecord', 'ValueDebit'), ('BankRecord', 'ValueCredit'), ('BankRecord', 'BookingDate'),
+  ('BankRecord', 'ValutaDate'), ('BankRecord', 'CreditDebitFlag'), ('BankRecord', 'TransactionCode'), ('BankRecord', 'RefText'),
+  ('BankRecord', 'RefText1'), ('BankRecord', 'RefText2'), ('BankRecord', 'RefText3'), ('BankRecord', 'RefText4'), ('BankRecord', 'RefText5'),
+  ('BankRecord', 'PaymentRefInfo'), ('BankRecord', 'BookingTextBank');
 CREATE TABLE IF NOT EXISTS tsBankNumbers (BankBic varchar(11), BankNumber varchar(20), BankName varchar(100));
 CREATE TABLE IF NOT EXISTS tdBankAccountImportRecordOpenItems (BankRecordID integer, OpenItemID integer, OpenItemType integer NOT NULL DEFAULT 0,
   SplitValuePayed numeric(19,4) NOT NULL DEFAULT 0, CashDiscount numeric(19,4) NOT NULL DEFAULT 0);
@@ -6159,6 +6211,9 @@ CREATE TABLE IF NOT EXISTS tdProjectGroups (ProjectGroupName varchar(50) PRIMARY
 CREATE TABLE IF NOT EXISTS tdProjectStates (ProjectStateName varchar(50) PRIMARY KEY, ProjectStateDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdProjectOrderPos (ProjectID integer, OrderID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   Price numeric(19,4) NOT NULL DEFAULT 0);
+-- 055's liquidity methods 20/21: the positions marked for the calculation, at their price or valuation price.
+ALTER TABLE tdProjectOrderPos ADD COLUMN IF NOT EXISTS UseInCalc smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsCalculated smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ValuationPrice numeric(19,4) NOT NULL DEFAULT 0;
 -- Issue 26's CRM list data: customers 2600031/2600032 in sales district and tour 2601, the first
 -- in visit group 2601 (every 14 days); two opportunities lost for price, one for delivery time.
 INSERT INTO tdSalesDistricts VALUES (2601, 'Bezirk Nord') ON CONFLICT DO NOTHING;

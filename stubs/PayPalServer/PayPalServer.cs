@@ -1,9 +1,13 @@
 // Stands for PayPal's REST API v1 (the endpoints 082's PayPal PLUS elements call through the SDK):
 // an HttpListener on 127.0.0.1 that hands out a token for one client and keeps payments in memory
-// (create, look up, patch, execute into a completed sale); and the Orders API v2 that PayPal
-// Express calls (look up, patch, capture the orders it holds).
+// (create, look up, patch, execute into a completed sale) and reports the executed ones as the
+// account's transactions (v1 reporting: a date range of at most 31 days, paged); and the Orders
+// API v2 that PayPal Express calls (look up, patch, capture the orders it holds).
 using System;
 using System.Collections.Generic;
+using System.Collections.Specialized;
+using System.Globalization;
+using System.Linq;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
@@ -40,7 +44,7 @@ namespace PayPalServer
             string sBody = new StreamReader(ctx.Request.InputStream).ReadToEnd();
             int lStatus = 200;
             string sAnswer;
-            lock (this) sAnswer = Answer(ctx.Request.HttpMethod, ctx.Request.Url.AbsolutePath, ctx.Request.Headers["Authorization"], sBody, ref lStatus);
+            lock (this) sAnswer = Answer(ctx.Request.HttpMethod, ctx.Request.Url.AbsolutePath, ctx.Request.QueryString, ctx.Request.Headers["Authorization"], sBody, ref lStatus);
             var aBytes = Encoding.UTF8.GetBytes(sAnswer);
             ctx.Response.StatusCode = lStatus;
             ctx.Response.ContentType = "application/json";
@@ -55,13 +59,14 @@ namespace PayPalServer
             return new JObject(new JProperty("name", sName), new JProperty("message", sName)).ToString();
         }
 
-        string Answer(string sMethod, string sPath, string sAuth, string sBody, ref int lStatus)
+        string Answer(string sMethod, string sPath, NameValueCollection oQuery, string sAuth, string sBody, ref int lStatus)
         {
             if (sPath == "/v1/oauth2/token")
                 return sAuth == "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(ClientID + ":" + Secret))
                     ? new JObject(new JProperty("token_type", "Bearer"), new JProperty("access_token", Token)).ToString()
                     : Error(ref lStatus, 401, "invalid_client");
             if (sAuth != "Bearer " + Token) return Error(ref lStatus, 401, "AUTHENTICATION_FAILURE");
+            if (sPath == "/v1/reporting/transactions" && sMethod == "GET") return TransactionsAnswer(oQuery, ref lStatus);
             Match m2 = Regex.Match(sPath, "^/v2/checkout/orders/([^/]+)(/capture)?$");
             if (m2.Success) return OrderAnswer(sMethod, Uri.UnescapeDataString(m2.Groups[1].Value), m2.Groups[2].Success, sBody, ref lStatus);
             Match m = Regex.Match(sPath, "^/v1/payments/payment(?:/([^/]+))?(/execute)?$");
@@ -72,6 +77,7 @@ namespace PayPalServer
                 string sID = "PAY-" + (Payments.Count + 1);
                 oPayment["id"] = sID;
                 oPayment["state"] = "created";
+                oPayment["create_time"] = DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ssZ", CultureInfo.InvariantCulture);
                 oPayment["links"] = new JArray(new JObject(new JProperty("rel", "approval_url"), new JProperty("method", "REDIRECT"),
                     new JProperty("href", BaseUrl + "checkoutnow?token=" + sID)));
                 Payments[sID] = oPayment;
@@ -94,11 +100,62 @@ namespace PayPalServer
             else if (sMethod == "POST" && m.Groups[2].Success)
             {
                 oStored["state"] = "approved";
-                oStored["payer"]["payer_info"] = new JObject(new JProperty("payer_id", (string)JObject.Parse(sBody)["payer_id"]));
+                if (oStored["payer"]["payer_info"] == null) oStored["payer"]["payer_info"] = new JObject();
+                oStored["payer"]["payer_info"]["payer_id"] = (string)JObject.Parse(sBody)["payer_id"];
                 oStored["transactions"][0]["related_resources"] = new JArray(new JObject(new JProperty("sale",
                     new JObject(new JProperty("id", "SALE-" + oStored["id"]), new JProperty("state", "completed")))));
             }
             return oStored.ToString();
+        }
+
+        // Reporting v1: the executed payments created between start_date and end_date (ISO 8601, at
+        // most 31 days apart), each as transaction_info (the sale, its amount, invoice number, custom
+        // field and description) and, where fields asks for it, payer_info; page_size per page.
+        string TransactionsAnswer(NameValueCollection oQuery, ref int lStatus)
+        {
+            DateTime dtStart, dtEnd;
+            var oStyles = DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal;
+            if (!DateTime.TryParse(oQuery["start_date"], CultureInfo.InvariantCulture, oStyles, out dtStart)
+                || !DateTime.TryParse(oQuery["end_date"], CultureInfo.InvariantCulture, oStyles, out dtEnd))
+                return RequestError(ref lStatus, "start_date and end_date are required in ISO 8601 format.");
+            if (dtEnd <= dtStart || dtEnd - dtStart > TimeSpan.FromDays(31))
+                return RequestError(ref lStatus, "The date range must lie within 31 days, end_date after start_date.");
+            int lSize, lPage;
+            if (!int.TryParse(oQuery["page_size"] ?? "100", out lSize) || lSize < 1 || lSize > 500 || !int.TryParse(oQuery["page"] ?? "1", out lPage) || lPage < 1)
+                return RequestError(ref lStatus, "page_size must be 1 to 500, page 1 or more.");
+            string sFields = oQuery["fields"] ?? "transaction_info";
+            var aDetails = new List<JObject>();
+            foreach (JObject oPayment in Payments.Values)
+            {
+                var oSale = oPayment.SelectToken("transactions[0].related_resources[0].sale");
+                DateTime dtCreated;
+                if (oSale == null || !DateTime.TryParse((string)oPayment["create_time"], CultureInfo.InvariantCulture, oStyles, out dtCreated)
+                    || dtCreated < dtStart || dtCreated > dtEnd) continue;
+                if (oQuery["transaction_status"] != null && oQuery["transaction_status"] != "S") continue;
+                var oTransaction = (JObject)oPayment["transactions"][0];
+                var oDetail = new JObject(new JProperty("transaction_info", new JObject(new JProperty("paypal_account_id", ClientID),
+                    new JProperty("transaction_id", (string)oSale["id"]), new JProperty("transaction_event_code", "T0006"),
+                    new JProperty("transaction_initiation_date", (string)oPayment["create_time"]),
+                    new JProperty("transaction_amount", new JObject(new JProperty("currency_code", (string)oTransaction["amount"]["currency"]),
+                        new JProperty("value", (string)oTransaction["amount"]["total"]))),
+                    new JProperty("transaction_status", "S"), new JProperty("invoice_id", (string)oTransaction["invoice_number"]),
+                    new JProperty("custom_field", (string)oTransaction["custom"]), new JProperty("transaction_subject", (string)oTransaction["description"]))));
+                var oPayer = oPayment.SelectToken("payer.payer_info");
+                if ((sFields.Contains("payer_info") || sFields == "all") && oPayer != null)
+                    oDetail["payer_info"] = new JObject(new JProperty("account_id", (string)oPayer["payer_id"]), new JProperty("email_address", (string)oPayer["email"]),
+                        new JProperty("payer_name", new JObject(new JProperty("given_name", (string)oPayer["first_name"]), new JProperty("surname", (string)oPayer["last_name"]))));
+                aDetails.Add(oDetail);
+            }
+            return new JObject(new JProperty("transaction_details", new JArray(aDetails.Skip((lPage - 1) * lSize).Take(lSize))),
+                new JProperty("account_number", ClientID), new JProperty("start_date", oQuery["start_date"]), new JProperty("end_date", oQuery["end_date"]),
+                new JProperty("page", lPage), new JProperty("total_items", aDetails.Count), new JProperty("total_pages", (aDetails.Count + lSize - 1) / lSize)).ToString();
+        }
+
+        static string RequestError(ref int lStatus, string sIssue)
+        {
+            lStatus = 400;
+            return new JObject(new JProperty("name", "INVALID_REQUEST"), new JProperty("message", "Request is not well-formed, syntactically incorrect, or violates schema."),
+                new JProperty("details", new JArray(new JObject(new JProperty("issue", sIssue))))).ToString();
         }
 
         // Orders API v2: an order (as the buyer approved it in PayPal's own page) is looked up,

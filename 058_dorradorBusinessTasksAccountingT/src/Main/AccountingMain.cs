@@ -1,6 +1,7 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using dorrador.BusinessTasks.OpenItems.Accounting;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
@@ -11,7 +12,8 @@ namespace dorrador.BusinessTasks.Accounting.Main
 	// (tdBookingSessionPos: debit and credit account with their types, amount, currency) with
 	// their splits, cost allocations and open items. Processing a position journals it in
 	// tdBookingJournalPos, one row per side (the account, its contra account, debit or credit in
-	// the internal currency); the balances are read from there.
+	// the position's and in the internal currency); the balances are read from there. It also
+	// pays the partner's open items assigned to the position (112, as bookings of the session).
 
 	public enum wfEnumAccountTypes
 	{
@@ -338,6 +340,7 @@ namespace dorrador.BusinessTasks.Accounting.Main
 				oItem.bInitCreation(oClientInfo, this);
 				oItem.oMember.set_Prop("OpenItemID", rs["OpenItemID"].lValue);
 				oItem.oMember.set_Prop("OpenItemNumber", rs["OpenItemNr"].sValue);
+				oItem.oMember.set_Prop("PayedAmount", oMember.get_cProp("BookingAmount", 0m));
 				oOpenItems.bAdd(oItem, -1);
 				bFound = true;
 				rs.MoveNext();
@@ -425,7 +428,12 @@ namespace dorrador.BusinessTasks.Accounting.Main
 
 		/// <summary>
 		/// Journals the position in tdBookingJournalPos: the debit account against the credit
-		/// account, or, with splits, each split account against the position's credit account.
+		/// account, or, with splits, each split account against the position's credit account;
+		/// pays the open items assigned to it (PayedAmount, CashDiscount, SetCompleted) on the
+		/// partner's open items, found by OpenItemID or by number, as bookings of the position
+		/// (112, BookingID = PosID, source FMS); then raises SessionPos/Process with the position
+		/// ("SessionPos"), which a handler refuses with "Exit" -1 and "ErrText". Nothing stays
+		/// booked when a step fails.
 		/// </summary>
 		public bool bProcess(ClientInfo oClientInfo)
 		{
@@ -441,37 +449,117 @@ namespace dorrador.BusinessTasks.Accounting.Main
 				return false;
 			}
 			int lCreditType = oMember.get_lProp("CreditAccountType", 0), lCredit = oMember.get_lProp("CreditAccount", 0);
+			bool bJournal = true;
 			if (oSplits.lCount() == 0)
-				mJournal(oClientInfo, oMember.get_lProp("DebitAccountType", 0), oMember.get_lProp("DebitAccount", 0), lCreditType, lCredit, oMember.get_cProp("BookingAmountInternal", 0m));
+				bJournal = mbJournal(oClientInfo, oMember, oMember.get_lProp("DebitAccountType", 0), oMember.get_lProp("DebitAccount", 0), lCreditType, lCredit);
 			else
 				foreach (SessionPosSplit o in oSplits)
-					mJournal(oClientInfo, o.oMember.get_lProp("AccountType", 0), o.oMember.get_lProp("Account", 0), lCreditType, lCredit, o.oMember.get_cProp("BookingAmountInternal", 0m));
+					bJournal = bJournal && mbJournal(oClientInfo, o.oMember, o.oMember.get_lProp("AccountType", 0), o.oMember.get_lProp("Account", 0), lCreditType, lCredit);
+			if (!bJournal) oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Journalisieren der Buchungsposition") + " (" + oMember.get_sProp("DocumentNumber", "") + ")");
+			if (!(bJournal && mbPayOpenItems(oClientInfo)))
+			{
+				mRemoveBookings(oClientInfo);
+				return false;
+			}
+			if (!mbRaiseEvent(oClientInfo, false))
+			{
+				mbRaiseEvent(oClientInfo, true);
+				mRemoveBookings(oClientInfo);
+				return false;
+			}
 			oMember.set_Prop("PosState", (int)wfEnumPosStates.Processed);
 			return DataMethods2.glDBExecutePQ(oClientInfo, "UPDATE tdBookingSessionPos SET PosState=@PosState WHERE PosID=@PosID",
 				MainQuery.Q("PosState", (int)wfEnumPosStates.Processed, "PosID", oMember.get_lProp("PosID", 0))) == 1;
 		}
 
-		private void mJournal(ClientInfo oClientInfo, int lDebitType, int lDebit, int lCreditType, int lCredit, decimal cAmount)
+		/// <summary>The debit and the credit row of an amount (the position's or a split's member).</summary>
+		private bool mbJournal(ClientInfo oClientInfo, DynamicObject oAmount, int lDebitType, int lDebit, int lCreditType, int lCredit)
 		{
-			mJournalRow(oClientInfo, lDebitType, lDebit, lCreditType, lCredit, cAmount, 0m);
-			mJournalRow(oClientInfo, lCreditType, lCredit, lDebitType, lDebit, 0m, cAmount);
+			return mbJournalRow(oClientInfo, oAmount, lDebitType, lDebit, lCreditType, lCredit, true)
+				&& mbJournalRow(oClientInfo, oAmount, lCreditType, lCredit, lDebitType, lDebit, false);
 		}
 
-		private void mJournalRow(ClientInfo oClientInfo, int lType, int lAccount, int lContraType, int lContra, decimal cDebit, decimal cCredit)
+		private bool mbJournalRow(ClientInfo oClientInfo, DynamicObject oAmount, int lType, int lAccount, int lContraType, int lContra, bool bDebit)
 		{
+			decimal cAmount = oAmount.get_cProp("BookingAmount", 0m), cInternal = oAmount.get_cProp("BookingAmountInternal", 0m);
 			QueryParams oParams = MainQuery.Q("PosID", RecordID.glGetNextRecordID(oClientInfo, "tdBookingJournalPos"), "AccountType", lType, "AccountID", lAccount,
 				"ContraAccountType", lContraType, "ContraAccountID", lContra, "DivisionNr", oMember.get_lProp("DivisionNr", 0),
-				"BookingDate", oMember.get_dtProp("BookingDate", DateTime.Today), "BookingPeriod", oMember.get_lProp("BookingPeriod", 0), "Debit", cDebit, "Credit", cCredit,
+				"BookingDate", oMember.get_dtProp("BookingDate", DateTime.Today), "BookingPeriod", oMember.get_lProp("BookingPeriod", 0),
+				"Debit", bDebit ? cInternal : 0m, "Credit", bDebit ? 0m : cInternal, "DebitCurr", bDebit ? cAmount : 0m, "CreditCurr", bDebit ? 0m : cAmount,
+				"CurrUnit", oMember.get_sProp("CurrUnit", ""), "TaxKey", oAmount.get_lProp("TaxKey", 0), "TaxAmount", oAmount.get_cProp("TaxAmount", 0m),
 				"BookingText", oMember.get_sProp("BookingText", ""), "SessionID", oMember.get_lProp("SessionID", 0), "SessionPosID", oMember.get_lProp("PosID", 0),
 				"DocumentNumber", oMember.get_sProp("DocumentNumber", ""));
-			DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdBookingJournalPos(PosID,AccountType,AccountID,ContraAccountType,ContraAccountID,DivisionNr,BookingDate,BookingPeriod," +
-				"DebitAmountInternal,CreditAmountInternal,BookingText,SessionID,SessionPosID,DocumentNumber) VALUES (@PosID,@AccountType,@AccountID,@ContraAccountType,@ContraAccountID," +
-				"@DivisionNr,@BookingDate,@BookingPeriod,@Debit,@Credit,@BookingText,@SessionID,@SessionPosID,@DocumentNumber)", oParams);
+			return DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdBookingJournalPos(PosID,AccountType,AccountID,ContraAccountType,ContraAccountID,DivisionNr,BookingDate,BookingPeriod," +
+				"DebitAmountInternal,CreditAmountInternal,DebitAmount,CreditAmount,CurrUnit,TaxKey,TaxAmount,BookingText,SessionID,SessionPosID,DocumentNumber) VALUES (@PosID,@AccountType," +
+				"@AccountID,@ContraAccountType,@ContraAccountID,@DivisionNr,@BookingDate,@BookingPeriod,@Debit,@Credit,@DebitCurr,@CreditCurr,@CurrUnit,@TaxKey,@TaxAmount,@BookingText," +
+				"@SessionID,@SessionPosID,@DocumentNumber)", oParams) == 1;
+		}
+
+		/// <summary>The payments of the position's open items on the customer's (supplier's) open items.</summary>
+		private bool mbPayOpenItems(ClientInfo oClientInfo)
+		{
+			string sSide = mbPartnerSide();
+			if (sSide == null) return true;
+			bool bDebt = oMember.get_lProp(sSide + "AccountType", 0) == (int)wfEnumAccountTypes.Customer;
+			int lAccountID = oMember.get_lProp((sSide == "Debit" ? "Credit" : "Debit") + "Account", 0);
+			DateTime dtBookingDate = oMember.get_dtProp("BookingDate", DateTime.Today);
+			string sCurrUnit = oMember.get_sProp("CurrUnit", ""), sDocumentNumber = oMember.get_sProp("DocumentNumber", "");
+			foreach (SessionPosOpenItem o in oOpenItems)
+			{
+				decimal cPayed = o.oMember.get_cProp("PayedAmount", 0m), cCashDiscount = o.oMember.get_cProp("CashDiscount", 0m);
+				bool bCompleted = o.oMember.get_lProp("SetCompleted", 0) != 0;
+				int lOpenItemID = o.oMember.get_lProp("OpenItemID", 0);
+				if (lOpenItemID == 0)
+					lOpenItemID = DataMethods.glGetDBValuePQ(oClientInfo, "MIN(OpenItemID)", bDebt ? "tdOpenItemsDebtMain" : "tdOpenItemsCredMain",
+						(bDebt ? "CustomerID" : "SupplierID") + "=@PartnerID AND OpenItemNr=@OpenItemNr",
+						MainQuery.Q("PartnerID", oMember.get_lProp(sSide + "Account", 0), "OpenItemNr", o.oMember.get_sProp("OpenItemNumber", "")), 0);
+				if (lOpenItemID == 0 || (cPayed == 0 && cCashDiscount == 0 && !bCompleted)) continue;
+				decimal cRemain = 0, cRemainInternal = 0;
+				if (!(bDebt ? OIDebtAccounting.gbAddPaymentEx(oClientInfo, lOpenItemID, dtBookingDate, sCurrUnit, cPayed, cCashDiscount, bCompleted, lAccountID, sDocumentNumber,
+						true, oMember.get_lProp("PosID", 0), (int)wfEnumBookingSources.wfBookingSourceBookingSession, ref cRemain, ref cRemainInternal, dtBookingDate)
+					: OICredAccounting.gbAddPaymentEx(oClientInfo, lOpenItemID, dtBookingDate, sCurrUnit, cPayed, cCashDiscount, bCompleted, lAccountID, sDocumentNumber,
+						true, oMember.get_lProp("PosID", 0), (int)wfEnumBookingSources.wfBookingSourceBookingSession, ref cRemain, ref cRemainInternal, dtBookingDate)))
+				{
+					oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Ausgleich des offenen Postens") + " " + o.oMember.get_sProp("OpenItemNumber", ""));
+					return false;
+				}
+			}
+			return true;
+		}
+
+		/// <summary>
+		/// SessionPos/Process (after the position is booked) or SessionPos/UndoProcess (before its
+		/// bookings are removed) with the position as "SessionPos"; false when a handler refuses.
+		/// </summary>
+		private bool mbRaiseEvent(ClientInfo oClientInfo, bool bUndo)
+		{
+			DynamicObject oParams = new DynamicObject();
+			oParams.set_Prop("SessionPos", this);
+			string sMsg = "";
+			bool bOK = bUndo ? SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SessionPos", "UndoProcess", "", oParams, ref sMsg)
+				: SysEvents.gbRaiseAfterEventObject(oClientInfo, "SessionPos", "Process", "", oParams, ref sMsg);
+			if (bOK && oParams.get_lProp("Exit", 0) != -1) return true;
+			string sErrText = oParams.get_sProp("ErrText", "") + sMsg;
+			if (sErrText != "") oClientInfo.oErrors.bAdd(sErrText);
+			return false;
+		}
+
+		/// <summary>The position's journal rows and the payments it booked on open items.</summary>
+		private void mRemoveBookings(ClientInfo oClientInfo)
+		{
+			int lPosID = oMember.get_lProp("PosID", 0);
+			string sError = "";
+			DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdBookingJournalPos WHERE SessionPosID=@PosID", new QueryParams("PosID", lPosID));
+			OIDebtAccounting.gbDeleteOpenItem(oClientInfo, lPosID, false, ref sError, (int)wfEnumBookingSources.wfBookingSourceBookingSession);
+			OICredAccounting.gbDeleteOpenItem(oClientInfo, lPosID, false, ref sError, (int)wfEnumBookingSources.wfBookingSourceBookingSession);
 		}
 
 		public bool bUndoProcess(ClientInfo oClientInfo) { return bUndoProcess(oClientInfo, 0); }
 
-		/// <summary>Removes the position's journal rows and sets it back to new.</summary>
+		/// <summary>
+		/// Raises SessionPos/UndoProcess, then removes the position's journal rows and open-item
+		/// payments and sets it back to new.
+		/// </summary>
 		public bool bUndoProcess(ClientInfo oClientInfo, int lSessionPosSource)
 		{
 			if (Period.gbPeriodLocked(oClientInfo, oMember.get_lProp("BookingPeriod", 0)))
@@ -479,9 +567,9 @@ namespace dorrador.BusinessTasks.Accounting.Main
 				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Die Periode ist gesperrt.") + " " + oMember.get_lProp("BookingPeriod", 0));
 				return false;
 			}
-			QueryParams oParams = new QueryParams("PosID", oMember.get_lProp("PosID", 0));
-			DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdBookingJournalPos WHERE SessionPosID=@PosID", oParams);
-			DataMethods2.glDBExecutePQ(oClientInfo, "UPDATE tdBookingSessionPos SET PosState=0 WHERE PosID=@PosID", oParams);
+			if (!mbRaiseEvent(oClientInfo, true)) return false;
+			mRemoveBookings(oClientInfo);
+			DataMethods2.glDBExecutePQ(oClientInfo, "UPDATE tdBookingSessionPos SET PosState=0 WHERE PosID=@PosID", new QueryParams("PosID", oMember.get_lProp("PosID", 0)));
 			oMember.set_Prop("PosState", (int)wfEnumPosStates.New);
 			return true;
 		}
