@@ -2587,7 +2587,7 @@ ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL
 ALTER TABLE tdBookingSessions ADD COLUMN IF NOT EXISTS ReferenceID integer NOT NULL DEFAULT 0;
 -- Cash books (their ledger account; FMSBookingMode -1 none, 0 a ledger booking on the account is
 -- copied into the cash book, 1 the account takes no ledger bookings), their entries (BookingDirection
--- 1 payout, 0 receipt; BookingPosID the session position of the transfer), templates and closed periods.
+-- 1 debits the cash account, 0 credits it; BookingPosID the session position of the transfer), templates and closed periods.
 CREATE TABLE IF NOT EXISTS tdCashBooks (CashBookID integer PRIMARY KEY, AccountID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0,
   CurrUnit varchar(10), BookingPrefix varchar(20), FMSBookingMode integer NOT NULL DEFAULT -1);
 CREATE TABLE IF NOT EXISTS tdCashBookPos (PosID integer PRIMARY KEY, CashBookID integer, BookingPeriod integer, PosNumber varchar(20), BookingDate timestamp,

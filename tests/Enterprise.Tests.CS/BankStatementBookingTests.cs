@@ -7,8 +7,8 @@ using Xunit;
 using static TestSession;
 
 // Issue 29: a camt.053 statement imported by 054 and its record booked into a booking session
-// (glCreateBookings), the payment against the customer's open item, and journaled; a record is
-// booked once.
+// (glCreateBookings), the payment against the customer's open item, and journaled, which pays the
+// open item; a record is booked once.
 [Collection("OpenItems")]
 public class BankStatementBookingTests
 {
@@ -30,7 +30,7 @@ public class BankStatementBookingTests
             "DELETE FROM tdBankAccountImportBatches WHERE BankAccountID=2900021", "DELETE FROM tdBankAccounts WHERE BankAccountID=2900021",
             "DELETE FROM tdBookingSessionPos WHERE SessionID IN (SELECT SessionID FROM tdBookingSessions WHERE BookingJournalID=2900021)",
             "DELETE FROM tdBookingJournalPos WHERE ContraAccountID=2900021", "DELETE FROM tdBookingSessions WHERE BookingJournalID=2900021",
-            "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID=2900021", "DELETE FROM tdCustomers WHERE CustomerID=2900021",
+            "DELETE FROM tdOpenItemsDebtSub WHERE OpenItemID=2900021", "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID=2900021", "DELETE FROM tdCustomers WHERE CustomerID=2900021",
             "DELETE FROM tdPeriods WHERE Period=2029003", "DELETE FROM tdImportDetectionGeneral WHERE PropertyName='SearchReferenceText'",
             "DELETE FROM tdTransferAccountingSettings WHERE Setting='BookingJournalIDImportBankRecords' AND DivisionNr=" + lDivision,
             "INSERT INTO tdTransferAccountingSettings (DivisionNr, Setting, SettingValue) VALUES (" + lDivision + ", 'BookingJournalIDImportBankRecords', '2900021')",
@@ -62,6 +62,8 @@ public class BankStatementBookingTests
         // The session journaled: the bank's account against the customer.
         Assert.True(dorrador.BusinessTasks.Accounting.Main.SessionMethods.gbFixSession(oClientInfo, lSessionID), oClientInfo.oErrors.sErrText());
         Assert.Equal(238m, DataMethods.gcGetDBValue(oClientInfo, "DebitAmountInternal", "tdBookingJournalPos", "AccountID=1200 AND ContraAccountID=2900021 AND SessionPosID=" + lPosID));
+        // and paid the customer's open item.
+        Assert.Equal(238m, DataMethods.gcGetDBValue(oClientInfo, "SumPayed", "tdOpenItemsDebtMain", "OpenItemID=2900021"));
 
         // Booked once: a second run finds no new record.
         oClientInfo.oErrors.bClear();

@@ -265,9 +265,16 @@ namespace dorrador.BusinessTasks.Accounting.Main
 			return true;
 		}
 
-		/// <summary>The tax key of an impersonal debit or credit account where the position has none.</summary>
+		/// <summary>
+		/// The values a template would give, from the accounts: an account given without its type
+		/// is an impersonal one; the tax key of an impersonal debit or credit account where the
+		/// position has none.
+		/// </summary>
 		public bool bInitTemplateValuesFromAccounts(ClientInfo oClientInfo)
 		{
+			foreach (string sSide in new[] { "Debit", "Credit" })
+				if (oMember.get_lProp(sSide + "AccountType", 0) == 0 && oMember.get_lProp(sSide + "Account", 0) != 0)
+					oMember.set_Prop(sSide + "AccountType", (int)wfEnumAccountTypes.wfAccountTypeImpersonal);
 			if (oMember.get_lProp("TaxKey", 0) != 0) return true;
 			foreach (string sSide in new[] { "Debit", "Credit" })
 			{
