@@ -32,6 +32,7 @@ public class LedgerJobs36Tests
 
     static void mClean(ClientInfo oClientInfo)
     {
+        oClientInfo.oErrors.bClear();
         string sPos = "(SELECT PosID FROM tdBookingSessionPos WHERE SessionID IN (SELECT SessionID FROM tdBookingSessions WHERE BookingJournalID=4471))";
         Exec(oClientInfo, "DELETE FROM tdBookingJournalPos WHERE SessionPosID IN " + sPos,
             "DELETE FROM tdOpenItemsDebtSub WHERE OpenItemID IN (447111, 447112)", "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID IN (447111, 447112)",
@@ -158,7 +159,7 @@ public class LedgerJobs36Tests
             Assert.False(DataMethods.gbDBExists(oClientInfo, "PosID", "tdBookingJournalPos", "SessionPosID=" + lPosID));
             Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "PosState", "tdBookingSessionPos", "PosID=" + lPosID));
         }
-        finally { oClientInfo.oErrors.bClear(); mClean(oClientInfo); }
+        finally { mClean(oClientInfo); }
     }
 
     [Fact]
@@ -188,7 +189,7 @@ public class LedgerJobs36Tests
             Assert.False(mbRun(oClientInfo, "CashBookTransfer", "4471;2041003"));
             Assert.StartsWith("Fehler beim Lesen der Schablone.", DataMethods.gsGetDBValue(oClientInfo, "ErrorText", "tdCashBookPos", "PosID=447101 AND BookingPosID IS NULL"));
         }
-        finally { oClientInfo.oErrors.bClear(); mClean(oClientInfo); }
+        finally { mClean(oClientInfo); }
     }
 
     [Fact]
@@ -228,7 +229,7 @@ public class LedgerJobs36Tests
             Assert.Contains("noch nicht alle Perioden", oClientInfo.oErrors.sErrText());
             Assert.False(DataMethods.gbDBExists(oClientInfo, "PosID", "tdAdjustmentBookingMainPos", "SrcSessionPosID=447133"));
         }
-        finally { oClientInfo.oErrors.bClear(); mClean(oClientInfo); }
+        finally { mClean(oClientInfo); }
     }
 
     static List<string> mValues(ClientInfo oClientInfo, string sField, int lSrcPosID)
@@ -313,7 +314,7 @@ public class LedgerJobs36Tests
             Assert.Equal(0, BankRecords.glImportFormat(oClientInfo, "bad.xml"));
             Assert.Contains("ungültiges Dateiformat", oClientInfo.oErrors.sErrText());
         }
-        finally { Directory.Delete(oClientInfo.sDocPath, true); oClientInfo.oErrors.bClear(); mClean(oClientInfo); }
+        finally { Directory.Delete(oClientInfo.sDocPath, true); mClean(oClientInfo); }
     }
 
     static string msKKS40(string sDate) =>
@@ -342,7 +343,7 @@ public class LedgerJobs36Tests
             Assert.Contains("Die Buchungsperiode 0 existiert nicht", oClientInfo.oErrors.sErrText());
             Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdCostBookingSessions", "SessionDesc LIKE 'Ledger36%'"));
         }
-        finally { oClientInfo.oErrors.bClear(); mClean(oClientInfo); }
+        finally { mClean(oClientInfo); }
     }
 
     [Fact]
@@ -387,7 +388,7 @@ public class LedgerJobs36Tests
                 Assert.Empty(oService.GetAllTransactions(oParams));
                 Assert.Contains("within 31 days", oClientInfo.oErrors.sErrText());
             }
-            finally { oClientInfo.oErrors.bClear(); mClean(oClientInfo); }
+            finally { mClean(oClientInfo); }
         }
     }
 }

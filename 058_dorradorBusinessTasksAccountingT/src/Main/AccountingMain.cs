@@ -13,7 +13,7 @@ namespace dorrador.BusinessTasks.Accounting.Main
 	// their splits, cost allocations and open items. Processing a position journals it in
 	// tdBookingJournalPos, one row per side (the account, its contra account, debit or credit in
 	// the position's and in the internal currency); the balances are read from there. It also
-	// pays the partner's open items assigned to the position (112, as bookings of the session).
+	// pays the partner's open items assigned to the position (112, as bookings of the position).
 
 	public enum wfEnumAccountTypes
 	{
