@@ -631,6 +631,7 @@ ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS DescriptionField varchar(100);
 ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS UniqueField varchar(100);
 ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS DBDefaultClause varchar(255);
 ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS Datasource integer NOT NULL DEFAULT 2;
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS ItemDescription varchar(255);
 CREATE TABLE tsBaseEdit (
   BaseEditName    varchar(100) PRIMARY KEY,
   BaseEditDesc    varchar(255),
@@ -960,6 +961,7 @@ ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS TaxKeyDesc varchar(100);
 CREATE TABLE IF NOT EXISTS tdCurrencies (CurrUnit varchar(10) PRIMARY KEY);
 ALTER TABLE tdCurrencies ADD COLUMN IF NOT EXISTS CurrDecimals integer NOT NULL DEFAULT 2;
 ALTER TABLE tdCurrencies ADD COLUMN IF NOT EXISTS CashRounding numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdCurrencies ADD COLUMN IF NOT EXISTS CurrDesc varchar(100);
 CREATE TABLE tdProductCustomers (
   CustomerID    integer,
   ProductID     integer,
@@ -3567,6 +3569,13 @@ ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS OrderNumber varchar(50), ADD 
   ADD COLUMN IF NOT EXISTS IsProspect smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS FinalInvoiceAllPos smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50), ADD COLUMN IF NOT EXISTS UserName varchar(50),
   ADD COLUMN IF NOT EXISTS tmpXmlOrder text;
+-- What keeps a sales order from being changed (144 SalesOrderInfo, read before its customer is
+-- changed): the outside ERP's order, the final invoice journal, its settlement to a central
+-- transactor, a document lock with the description of its type.
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS SalesOrderERPID varchar(50), ADD COLUMN IF NOT EXISTS InvoiceJournal smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdCentralTransactorBatchItems (OrderID integer PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS tdSalesOrderLocks (OrderID integer PRIMARY KEY, LockType integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdSalesOrderLockTypes (LockTypeID integer PRIMARY KEY, LockTypeDesc varchar(255));
 ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS OrderPosIndex integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PosIndex integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS PosType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProductNumber varchar(100), ADD COLUMN IF NOT EXISTS Name1 varchar(255),
   ADD COLUMN IF NOT EXISTS Name2 varchar(255), ADD COLUMN IF NOT EXISTS ProductGroup varchar(100), ADD COLUMN IF NOT EXISTS Unit varchar(50),
@@ -3773,6 +3782,10 @@ CREATE TABLE IF NOT EXISTS tdCouponNumbers (NumberID integer PRIMARY KEY, Coupon
 CREATE TABLE IF NOT EXISTS tdCouponNumberDetails (PosID integer PRIMARY KEY, NumberID integer, SourceType integer, SourceReference integer,
   AddedValue numeric(19,4) NOT NULL DEFAULT 0, UsedValue numeric(19,4) NOT NULL DEFAULT 0, CreationDate timestamp);
 UPDATE tdCoupons SET NumberFormat = 'GS-#####', StartNumber = 1, CouponValue = 20 WHERE CouponID = 9611;
+-- A ledger row's date and currency and its amounts in the internal currency, which a coupon number's
+-- totals are summed from (CouponNumberMethods).
+ALTER TABLE tdCouponNumberDetails ADD COLUMN IF NOT EXISTS PosDate timestamp, ADD COLUMN IF NOT EXISTS CurrUnit varchar(10),
+  ADD COLUMN IF NOT EXISTS AddedValueInternal numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS UsedValueInternal numeric(19,4) NOT NULL DEFAULT 0;
 -- 153: reservations (headers of an address or order) with their positions, variants and the stock assigned to them.
 CREATE TABLE IF NOT EXISTS tdStockReservations (ReservationID integer PRIMARY KEY, ReservationNumber varchar(50), SavedMode integer NOT NULL DEFAULT 0,
   UserInitials varchar(50), AddressID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0, ShowReferenceID integer NOT NULL DEFAULT 0,
@@ -4294,6 +4307,10 @@ INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Cat
   ('EntityHistoryReadCustomers', 'ClientID', 'Sitzung', 0, '*') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViews (UserDataViewID, UserDataViewDesc, OrderField) VALUES (1706, 'Zuletzt gelesene Kunden', 'tsDataViewTemp.TempSubID') ON CONFLICT DO NOTHING;
 INSERT INTO tsUserDataViewTables (UserDataViewID, DataViewName) VALUES (1706, 'EntityHistoryReadCustomers') ON CONFLICT DO NOTHING;
+-- The fields the seeded views 1701-1706 show, as the data-view read selects them (049
+-- DataViewTools.gbSetDataViewFieldsAll, a SmartReport's data view): each all of its data view's ("*").
+INSERT INTO tsUserDataViewFieldUsage (UserDataViewID, DataViewName, FieldName) VALUES (1701, 'CurrentMonth', '*'), (1702, 'Documents', '*'),
+  (1703, 'ProductListTemp', '*'), (1704, 'EMail', '*'), (1705, 'EntitySearchHistory', '*'), (1706, 'EntityHistoryReadCustomers', '*') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 029 shopping cart: site type 29 (class 17) adds products to the visitor's cart (site 29), site
@@ -4713,6 +4730,27 @@ SELECT 'wf00000000-0000-0000-0000-000000000089', LOCALTIMESTAMP, LOCALTIMESTAMP,
 FROM (SELECT 'Provider=SQLOLEDB;Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise' AS c) s;
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('TimerService', 'Timer', 1, 3, 3, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.ExchangeConnectorTimerService')
+ON CONFLICT DO NOTHING;
+-- What the sync reads of a task (its state and percentage) and writes of an address it takes in.
+ALTER TABLE tsTasks ADD COLUMN IF NOT EXISTS TaskState integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PercentComplete numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS AddressERPID integer;
+-- Its handlers: the save of an appointment and of a task (158 Appointment.glSave raises
+-- Appointment/Save, for a Task Task/Save), 121's task delete (RessourceTools/DelTask), the delete
+-- of an address; the save plug-ins of the address dialog and of the connection dialog (whose
+-- record the generic save writes first, table definition base/exchangeconnections/table.xml).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('Appointment', 'Save', 1, 89, 4, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.AppointmentSave'),
+  ('Appointment', 'Save', 2, 89, 4, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.AppointmentSave'),
+  ('Task', 'Save', 2, 89, 4, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.TaskSave'),
+  ('RessourceTools', 'DelTask', 2, 89, 4, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.TaskDelete'),
+  ('EntityDelete', 'Addresses', 2, 89, 4, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.AddressDelete')
+ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES
+  ('ExchangeConnections', 'Exchange-Verbindungen', 'ExchangeConnections', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto, ChangeDateAuto) VALUES
+  ('ExchangeConnections', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'base/exchangeconnections/table.xml', 'tdExchangeConnections', 'ExchangeConnectionID', 1, 1, 0),
+  ('ExchangeConnections', 0, 2, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.ExchangeConnectorUpdate', NULL, NULL, NULL, 0, 0, 0),
+  ('BaseAddresses', 0, 2, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.AddressBaseUpdate', NULL, NULL, NULL, 0, 0, 0)
 ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
@@ -5288,6 +5326,9 @@ INSERT INTO tdPOSPointOfSaleCurrencies (PointOfSaleID, CurrUnit, ImpersonalAccou
 INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, Fincancials)
   VALUES (20, 'Kassenbeleg', 'KB', 'SalesInvoice', -1) ON CONFLICT (OrderType) DO NOTHING;
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS POSPointOfSaleID integer NOT NULL DEFAULT 0;
+-- A receipt's change date (the movements report's date) is set when the order is inserted; the save
+-- sets it itself only on an update.
+ALTER TABLE tdSalesOrders ALTER COLUMN ChangeDate SET DEFAULT LOCALTIMESTAMP;
 
 -- ---------------------------------------------------------------------------------------------
 -- 106 BusinessTasks.Accounting.DatevOnline: the transfer rows and technical log of the DATEV
@@ -5843,6 +5884,38 @@ INSERT INTO tdResources (ResourceID, ResourceDesc) VALUES (26610001, 'Bohrer 26g
 INSERT INTO tsTempPPSPlanning (EntryID, UserInitials, PPSOrderID, PPSOrderWorkplanPosID, AllocDesc, AllocFrom, AllocTo, ResourceGroupID, ResourceID) VALUES
   (26610001, 'ADM', 26610001, 26610001, 'Fräsen', '2037-06-01 08:00', '2037-06-01 12:00', 26610001, 0),
   (26610002, 'ADM', 26610001, 26610002, 'Bohren', '2037-06-01 12:00', '2037-06-01 16:00', 26610002, 26610001) ON CONFLICT DO NOTHING;
+-- 117's server processes: the resource workload per day (CreateResourceWorkloadStats, over the
+-- resources of a catalog and the times booked on a position's planned time); the planning rows'
+-- values before a refresh, whether their work has started and the resource a time was confirmed
+-- on in advance (RefreshConfirmedTimes); the rows' catalog and planned duration and each
+-- resource's free seconds a day (RePlanWorkingTimeSlots); the PPS state whose quantity is
+-- commissioned (state 2), the commission batches with their positions and the PPS order positions
+-- each serves (CreateNewCommissionBatch), the stock transfer that books them (movement type 20,
+-- CommissionBatchStockBooking).
+CREATE TABLE IF NOT EXISTS tdStatResourceWorkloads (ResourceID integer NOT NULL, Date timestamp NOT NULL, ResourceGroupID integer NOT NULL DEFAULT 0,
+  AvailableAmount numeric(19,4) NOT NULL DEFAULT 0, PPSPlannedAmount numeric(19,4) NOT NULL DEFAULT 0, PlannedAmount numeric(19,4) NOT NULL DEFAULT 0,
+  PPSUsedAmount numeric(19,4) NOT NULL DEFAULT 0, UsedAmount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ResourceID, Date));
+CREATE TABLE IF NOT EXISTS tdResourceCatalogResources (ResourceCatalogID integer NOT NULL, ResourceID integer NOT NULL, PRIMARY KEY (ResourceCatalogID, ResourceID));
+ALTER TABLE tdPPSJournalTimes ADD COLUMN IF NOT EXISTS PPSOrderPosTimeID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ResourceID integer NOT NULL DEFAULT 0;
+ALTER TABLE tsTempPPSPlanning ADD COLUMN IF NOT EXISTS TempAllocFrom timestamp, ADD COLUMN IF NOT EXISTS TempAllocTo timestamp,
+  ADD COLUMN IF NOT EXISTS TempAllocAmount numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PPSOrderPosTimeID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS IsStarted smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ResourceCatalogID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TempResourceID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Duration integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdPPSPreConfirmTimes (PPSOrderPosTimeID integer PRIMARY KEY, ResourceID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tsTempPPSPlanningResources (UserInitials varchar(50), ResourceID integer NOT NULL DEFAULT 0, AllocationDate timestamp,
+  MaxAvailableSeconds numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSStateActions (StateID integer PRIMARY KEY, CommissionCheck smallint NOT NULL DEFAULT 0);
+INSERT INTO tdPPSStateActions (StateID, CommissionCheck) VALUES (2, -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdStockMovementTypes (MovementID, MovementDesc, TransferWarehouse, MovementExclusion) VALUES (20, 'PPS-Bereitstellung', -1, 'Stock') ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdPPSCommissionBatches (CommissionBatchID integer PRIMARY KEY, CommissionBatchDesc varchar(255), CreationUser varchar(50),
+  CreationDate timestamp, DivisionNr integer NOT NULL DEFAULT 0, StockSessionID integer NOT NULL DEFAULT 0, ProcessedDate timestamp, ProcessedUser varchar(50));
+CREATE TABLE IF NOT EXISTS tdPPSCommissionBatchPos (CommissionBatchPosID integer PRIMARY KEY, CommissionBatchID integer NOT NULL DEFAULT 0,
+  ProductID integer NOT NULL DEFAULT 0, MainVariantID integer NOT NULL DEFAULT 0, ProductInfo text, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  BaseUnit varchar(50), Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50), SourceWarehouseID integer NOT NULL DEFAULT 0,
+  TargetWarehouseID integer NOT NULL DEFAULT 0, StockPosID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSCommissionBatchPosReferences (BatchPosReferenceID integer PRIMARY KEY, CommissionBatchPosID integer NOT NULL DEFAULT 0,
+  PPSOrderPosID integer NOT NULL DEFAULT 0, PPSOrderID integer NOT NULL DEFAULT 0, ProposeQuantity numeric(19,4) NOT NULL DEFAULT 0, ProposeUnit varchar(50),
+  BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, BaseUnit varchar(50), Quantity numeric(19,4) NOT NULL DEFAULT 0, Unit varchar(50));
 
 -- ---------------------------------------------------------------------------------------------
 -- 038 jobs: a production order made from a sales order position (released bill 9384 of product
@@ -6596,6 +6669,25 @@ ALTER TABLE tdDevices ADD COLUMN IF NOT EXISTS DeviceStateID integer DEFAULT 0, 
   ADD COLUMN IF NOT EXISTS SalesOrderContractID integer DEFAULT 0, ADD COLUMN IF NOT EXISTS PurchaseDate timestamp,
   ADD COLUMN IF NOT EXISTS Guarantee smallint DEFAULT 0, ADD COLUMN IF NOT EXISTS GuaranteeTimeMonth integer DEFAULT 0,
   ADD COLUMN IF NOT EXISTS ServiceIntervalDays integer DEFAULT 0;
+-- 034 CRM.Devices: the device service list (RptDevicesService) reads the devices with their
+-- product, customer and location (vwDevices) and the sales orders of each device (vwDeviceHistory:
+-- the order's device, which SalesOrderTools.gbSetDevice sets); T-SQL adds a number to a datetime
+-- as days (the next service date). The device dialog (BaseDevices) checks a new device's number
+-- and fills the customer's product fields (BaseUpdateDevice) before the generic save writes it.
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS DeviceID integer NOT NULL DEFAULT 0;
+CREATE VIEW vwDevices AS SELECT d.*, p.ProductNumber, p.Matchcode AS ProductMatchcode, c.CustomerNumber, ca.Matchcode AS CustomerMatchcode,
+  la.Matchcode AS LocationMatchcode FROM tdDevices d LEFT JOIN tdProducts p ON p.ProductID = d.ProductID LEFT JOIN tdCustomers c ON c.CustomerID = d.CustomerID
+  LEFT JOIN tdAddresses ca ON ca.AddressID = c.AddressID LEFT JOIN tdAddresses la ON la.AddressID = d.LocationAddressID;
+CREATE VIEW vwDeviceHistory AS SELECT DeviceID, 'SalesOrder' AS OrderType, OrderID AS SalesOrderID FROM tdSalesOrders WHERE DeviceID <> 0;
+CREATE FUNCTION wf_timestamp_add_days(timestamp, integer) RETURNS timestamp LANGUAGE sql IMMUTABLE AS $$ SELECT $1 + $2 * interval '1 day' $$;
+CREATE OPERATOR + (LEFTARG = timestamp, RIGHTARG = integer, FUNCTION = wf_timestamp_add_days);
+INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES
+  ('DevicesService', 'dorrador.BusinessTasks.CRM.Devices', 'RptDevicesService', 'dorrador.BusinessTasks.CRM.Devices.RptDevicesService') ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('BaseDevices', 'Geräte', 'Devices', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('BaseDevices', 0, 1, 'dorrador.BusinessTasks.CRM.Devices', 'dorrador.BusinessTasks.CRM.Devices.BaseUpdateDevice', 'crm/devices/table.xml', 'tdDevices', 'DeviceID', 1, 1),
+  ('BaseDevices', 0, 2, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/devices/table.xml', 'tdDevices', 'DeviceID', 1, 1)
+  ON CONFLICT DO NOTHING;
 ALTER TABLE tdHiringTimes ADD COLUMN IF NOT EXISTS Price numeric(19,4) DEFAULT 0;
 ALTER TABLE tdHiringTimeTypes ADD COLUMN IF NOT EXISTS ProductID integer DEFAULT 0;
 ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS ContactGroup varchar(50), ADD COLUMN IF NOT EXISTS ContactTitle varchar(50),

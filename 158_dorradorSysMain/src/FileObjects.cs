@@ -6,8 +6,9 @@ namespace dorrador.Sys.FileObjects
 {
     /// <summary>
     /// Files and folders of the server's file system for the parts that read imports and write
-    /// exports, print and transfer files. Text files without a stated encoding are ANSI
-    /// (Windows-1252).
+    /// exports, print and transfer files. Text files are written and read as UTF-8 (written with
+    /// its byte-order mark, which the reader goes by), unless the method names another encoding
+    /// (ANSI: Windows-1252, Unicode: UTF-16).
     /// </summary>
     public class FileSystem
     {
@@ -17,7 +18,10 @@ namespace dorrador.Sys.FileObjects
         public static bool FolderExists(string sPath) => Directory.Exists(sPath);
         public static string GetFileName(string sPath) => Path.GetFileName(sPath);
         public static string GetDirectoryName(string sPath) => Path.GetDirectoryName(sPath);
-        public static Folder GetFolder(string sPath) => new Folder(new DirectoryInfo(sPath));
+        /// <summary>
+        /// The folder, or null where there is none (the callers skip or create a missing folder).
+        /// </summary>
+        public static Folder GetFolder(string sPath) => Directory.Exists(sPath) ? new Folder(new DirectoryInfo(sPath)) : null;
         public static Folder CreateFolder(string sPath) => new Folder(Directory.CreateDirectory(sPath));
 
         /// <summary>
@@ -101,7 +105,7 @@ namespace dorrador.Sys.FileObjects
 
     public class FileWriter : StreamWriter
     {
-        internal FileWriter(Stream oStream) : base(oStream, FileSystem.moAnsi) { }
+        internal FileWriter(Stream oStream) : base(oStream, Encoding.UTF8) { }
     }
 
     public class BinWriter : BinaryWriter
