@@ -440,7 +440,7 @@ CREATE TABLE tdProductGroups (ProductGroupName varchar(100) PRIMARY KEY, Product
 -- them (License.gbCreateClientInfo and gbSetClientInfoDatabase build the packed ClientInfo:
 -- tab-separated system, data and global connections, division, booking date, period, user,
 -- language, status 2 = connected, data source type 0 and version 70; Tools.gbLogin sets the
--- booking date to today and the period to today's, year * 1000 + month without a tdPeriods row).
+-- booking date to today and the period to today's, the tdPeriods row whose dates hold it).
 -- The administrator's password is "admin" (UserPwd's hash of it).
 -- ---------------------------------------------------------------------------------------------
 INSERT INTO tsDatabases (DatabaseName, ServerName, DBName) VALUES ('enterprise', 'pgsql:127.0.0.1', 'enterprise');
@@ -796,6 +796,10 @@ CREATE TABLE IF NOT EXISTS tdAssetBookingTypes (TypeID integer PRIMARY KEY, Type
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdPeriods (Period integer PRIMARY KEY, PeriodDesc varchar(50), StartDate timestamp, EndDate timestamp,
   PeriodClosed smallint NOT NULL DEFAULT 0, PeriodLocked smallint NOT NULL DEFAULT 0);
+-- The months of last, this and next year as periods (year * 1000 + month), the seeded session's among them.
+INSERT INTO tdPeriods (Period, StartDate, EndDate)
+SELECT (EXTRACT(YEAR FROM d) * 1000 + EXTRACT(MONTH FROM d))::integer, d, d + interval '1 month' - interval '1 day'
+FROM generate_series(date_trunc('year', CURRENT_DATE) - interval '1 year', date_trunc('year', CURRENT_DATE) + interval '23 months', interval '1 month') d;
 CREATE TABLE IF NOT EXISTS tsUserPreferences (Preference varchar(255), UserName varchar(50), PrefValue text, PRIMARY KEY (Preference, UserName));
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS Name1 varchar(100);
 CREATE TABLE IF NOT EXISTS tdSuppliers (SupplierID integer PRIMARY KEY, MatchcodeAdd varchar(100), ABCCategory varchar(10), PriceType integer NOT NULL DEFAULT 0,
@@ -2632,6 +2636,46 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
   ('CashBookTransfer', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookTransfer', 50),
   ('CashBookTransferUndo', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookTransferUndo', 50),
   ('AdjustmentBookingProcess', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.AdjustmentBookingProcess', 50);
+-- The payment of an open item assigned to a session position; a journal row's tax (CashBookFMS
+-- copies a row on a cash book's account into the cash book); a session's reference (the cash book).
+ALTER TABLE tdBookingSessionPosOpenItems ADD COLUMN IF NOT EXISTS PayedAmount numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CashDiscount numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TaxAmount numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdBookingSessions ADD COLUMN IF NOT EXISTS ReferenceID integer NOT NULL DEFAULT 0;
+-- Cash books (their ledger account; FMSBookingMode -1 none, 0 a ledger booking on the account is
+-- copied into the cash book, 1 the account takes no ledger bookings), their entries (BookingDirection
+-- 1 debits the cash account, 0 credits it; BookingPosID the session position of the transfer), templates and closed periods.
+CREATE TABLE IF NOT EXISTS tdCashBooks (CashBookID integer PRIMARY KEY, AccountID integer NOT NULL DEFAULT 0, DivisionNr integer NOT NULL DEFAULT 0,
+  CurrUnit varchar(10), BookingPrefix varchar(20), FMSBookingMode integer NOT NULL DEFAULT -1);
+CREATE TABLE IF NOT EXISTS tdCashBookPos (PosID integer PRIMARY KEY, CashBookID integer, BookingPeriod integer, PosNumber varchar(20), BookingDate timestamp,
+  DocumentDate timestamp, DocumentNumber varchar(50), UserName varchar(50), TemplateID integer NOT NULL DEFAULT 0, BookingDirection integer NOT NULL DEFAULT 0,
+  BookingAmount numeric(19,4) NOT NULL DEFAULT 0, TaxKey integer NOT NULL DEFAULT 0, TaxAmount numeric(19,4) NOT NULL DEFAULT 0,
+  ContraAccountID integer NOT NULL DEFAULT 0, CostCenterID integer NOT NULL DEFAULT 0, CostObjectiveID integer NOT NULL DEFAULT 0,
+  BookingText varchar(255), BookingPosID integer, ErrorText text);
+CREATE TABLE IF NOT EXISTS tdCashBookTemplates (TemplateID integer PRIMARY KEY, TemplateDesc varchar(100), BookingTemplateID integer NOT NULL DEFAULT 0,
+  ContraAccountID integer NOT NULL DEFAULT 0, BookingDirection integer NOT NULL DEFAULT 0, TaxKey integer NOT NULL DEFAULT 0,
+  CostCenter integer NOT NULL DEFAULT 0, CostObjective integer NOT NULL DEFAULT 0, BookingText varchar(255));
+CREATE TABLE IF NOT EXISTS tdCashBookClose (CloseID integer PRIMARY KEY, CashBookID integer, Period integer, CashBookBalance numeric(19,4) NOT NULL DEFAULT 0,
+  CloseDate timestamp, UserName varchar(50), IsClosed smallint NOT NULL DEFAULT 0, UserNameReOpen varchar(50), ReOpenDate timestamp);
+-- The engine raises SessionPos/Process after a position is booked and SessionPos/UndoProcess before
+-- its bookings are removed.
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('SessionPos', 'Process', 2, 1, 4, 'dorrador.BusinessTasks.Accounting.Tools.dll', 'dorrador.BusinessTasks.Accounting.Tools.CashBookFMS'),
+  ('SessionPos', 'UndoProcess', 1, 1, 4, 'dorrador.BusinessTasks.Accounting.Tools.dll', 'dorrador.BusinessTasks.Accounting.Tools.CashBookFMSUndo');
+-- Adjustment bookings: a position's adjustment periods, an account's adjustment account, the user's
+-- marked positions (tsTempGeneral: ID1 position, ID3 split, ID4 account, Value1 amount, Value2 and ID5
+-- what is booked already, ID2 -1 marked) and the log of each run (batch, main and sub bookings).
+ALTER TABLE tdBookingSessionPos ADD COLUMN IF NOT EXISTS PeriodAdjustmentFrom integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS PeriodAdjustmentTo integer NOT NULL DEFAULT 0;
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS PeriodAdjustmentAccountID integer NOT NULL DEFAULT 0;
+ALTER TABLE tsTempGeneral ADD COLUMN IF NOT EXISTS ID3 integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ID4 integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ID5 integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Value2 numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdAdjustmentBookingBatches (BatchID integer PRIMARY KEY, DivisionNr integer, UserName varchar(50), CreationDate timestamp,
+  BasePeriod integer, BatchDesc varchar(100));
+CREATE TABLE IF NOT EXISTS tdAdjustmentBookingMainPos (PosID integer PRIMARY KEY, BatchID integer, SrcSessionPosID integer, SrcSplitID integer NOT NULL DEFAULT 0,
+  SrcAccountID integer, MainPeriod integer, MainBookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, MainSessionPosID integer);
+CREATE TABLE IF NOT EXISTS tdAdjustmentBookingSubPos (SubPosID integer PRIMARY KEY, MainPosID integer, BatchID integer, SubPeriod integer,
+  SubBookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, SubSessionPosID integer);
 -- 058 periodic bookings: recurring entry templates of a division (IntervalType 0 monthly to 4
 -- yearly from StartPeriod, until EndPeriod), their splits and cost allocations, and the journal of
 -- what each period booked into the session (setting BookingJournalIDPeriodicBooking).
@@ -3072,7 +3116,8 @@ CREATE TABLE IF NOT EXISTS tdBudgetSalesCustomers (CustomerID integer, DivisionN
   TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0, QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, RevenueBudget numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStatSalesCustomers (CustomerID integer, DivisionNr integer NOT NULL DEFAULT 1, SalesPeriod integer, CombinationsMark smallint NOT NULL DEFAULT 0,
   Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, Revenue numeric(19,4) NOT NULL DEFAULT 0);
-INSERT INTO tdPeriods (Period) SELECT 2024000 + m FROM generate_series(1, 12) m ON CONFLICT DO NOTHING;
+INSERT INTO tdPeriods (Period, StartDate, EndDate) SELECT 2024000 + m, make_date(2024, m, 1), make_date(2024, m, 1) + interval '1 month' - interval '1 day'
+  FROM generate_series(1, 12) m ON CONFLICT DO NOTHING;
 INSERT INTO tdStatSalesCustomers (CustomerID, SalesPeriod, Turnover) VALUES (12212, 2023003, 750) ON CONFLICT DO NOTHING;
 -- 087: the staged addresses of the import, the columns of the addresses and contacts it creates,
 -- and the fields an imported address is matched on (Name1 and PostalCode).
@@ -4175,6 +4220,11 @@ CREATE TABLE IF NOT EXISTS tdLiquidityCalcValues (CalcID integer, PosID integer,
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('AccountingLiquidity', 'dorrador.BusinessTasks.Accounting.AccountingLiquidity', 'dorrador.BusinessTasks.Accounting.AccountingLiquidity.CalculationProcess', 50)
 ON CONFLICT DO NOTHING;
+-- Its method 22 (the journal of the favourite accounts of type 4) and its periodic values (PosTypeID 2:
+-- MethodID names the value, Interval -1 once, 0 day ... 5 year, from FirstDate to LastDate).
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS IsFavorite smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdLiquidityPeriodicValues (ID integer PRIMARY KEY, "interval" integer NOT NULL DEFAULT -1, FirstDate timestamp, LastDate timestamp,
+  "value" numeric(19,4) NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
 -- 028 prospect registration: site type 28 (class 4) names the add-in; site 28 is its page
@@ -4545,6 +4595,13 @@ CREATE TABLE IF NOT EXISTS tdBankAccountImportRecords (BankRecordID integer PRIM
 CREATE TABLE IF NOT EXISTS tdBookingTexts (BookingTextID integer PRIMARY KEY, BookingText varchar(255));
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxCode integer, ADD COLUMN IF NOT EXISTS TaxKeySuggestion integer;
 CREATE TABLE IF NOT EXISTS tsImportFields (ImportType varchar(50), FieldName varchar(100));
+-- The record columns a bank import template may fill (054 glImportFormat keeps only these).
+INSERT INTO tsImportFields (ImportType, FieldName) VALUES ('BankRecord', 'FromName1'), ('BankRecord', 'FromName2'),
+  ('BankRecord', 'FromBankAccountNumber'), ('BankRecord', 'FromBankNumber'), ('BankRecord', 'FromBankIBAN'), ('BankRecord', 'CurrUnit'),
+  ('BankRecord', 'ValuePayed'), ('BankRecord', 'ValueDebit'), ('BankRecord', 'ValueCredit'), ('BankRecord', 'BookingDate'),
+  ('BankRecord', 'ValutaDate'), ('BankRecord', 'CreditDebitFlag'), ('BankRecord', 'TransactionCode'), ('BankRecord', 'RefText'),
+  ('BankRecord', 'RefText1'), ('BankRecord', 'RefText2'), ('BankRecord', 'RefText3'), ('BankRecord', 'RefText4'), ('BankRecord', 'RefText5'),
+  ('BankRecord', 'PaymentRefInfo'), ('BankRecord', 'BookingTextBank');
 CREATE TABLE IF NOT EXISTS tsBankNumbers (BankBic varchar(11), BankNumber varchar(20), BankName varchar(100));
 CREATE TABLE IF NOT EXISTS tdBankAccountImportRecordOpenItems (BankRecordID integer, OpenItemID integer, OpenItemType integer NOT NULL DEFAULT 0,
   SplitValuePayed numeric(19,4) NOT NULL DEFAULT 0, CashDiscount numeric(19,4) NOT NULL DEFAULT 0);
@@ -6242,7 +6299,8 @@ END $$;
 -- Report data of the year 2019 (issue 26's tests): products 2600011/2600012 of group G26, bought from
 -- suppliers 2600001/2600002 (group L26) and sold to customers 12211/12212; the first sales
 -- position was delivered in two colour variants.
-INSERT INTO tdPeriods (Period, PeriodDesc) SELECT 2019000 + m, 'Periode ' || m FROM generate_series(1, 12) m ON CONFLICT DO NOTHING;
+INSERT INTO tdPeriods (Period, PeriodDesc, StartDate, EndDate) SELECT 2019000 + m, 'Periode ' || m, make_date(2019, m, 1),
+  make_date(2019, m, 1) + interval '1 month' - interval '1 day' FROM generate_series(1, 12) m ON CONFLICT DO NOTHING;
 INSERT INTO tdProductGroups (ProductGroupName, ProductGroupTree, ProductGroupDesc) VALUES ('G26', '26', 'Gruppe 26') ON CONFLICT DO NOTHING;
 INSERT INTO tdSupplierGroups (SupplierGroupName, SupplierGroupTree, SupplierGroupDesc) VALUES ('L26', '26', 'Lieferanten 26') ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, Name1, ProductGroup, BaseUnit) VALUES (2600011, 'P-26011', 'Kabel', 'Kabel', 'G26', 'Stk'),
@@ -6291,6 +6349,10 @@ CREATE TABLE IF NOT EXISTS tdProjectGroups (ProjectGroupName varchar(50) PRIMARY
 CREATE TABLE IF NOT EXISTS tdProjectStates (ProjectStateName varchar(50) PRIMARY KEY, ProjectStateDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdProjectOrderPos (ProjectID integer, OrderID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   Price numeric(19,4) NOT NULL DEFAULT 0);
+-- 105 BaseProject's order positions; 055's liquidity methods 20/21: the positions marked for the
+-- calculation, at their price or valuation price.
+ALTER TABLE tdProjectOrderPos ADD COLUMN IF NOT EXISTS ProjectOrderPosID integer, ADD COLUMN IF NOT EXISTS UseInCalc smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsCalculated smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ValuationPrice numeric(19,4) NOT NULL DEFAULT 0;
 -- 104 UpdateCRMEvents, 105 BaseOpportunity and BaseProject: the dialogs of CRM events, sales
 -- opportunities and projects (page 0), each saved by the generic save (098 General) first, then by
 -- the plug-in: an event's memos, an opportunity's competitor prices (and a completed one's order),
@@ -6300,7 +6362,6 @@ ALTER TABLE tdCRMEvents ADD COLUMN IF NOT EXISTS CRMEventDescShort text, ADD COL
 INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdCRMEvents', 1) ON CONFLICT (TableName) DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdOpportunityCompetitors (OpportunityID integer, CompetitorID integer, CompetitorPrice numeric(19,4) NOT NULL DEFAULT 0,
   GetOrder smallint NOT NULL DEFAULT 0, MemoText text, PRIMARY KEY (OpportunityID, CompetitorID));
-ALTER TABLE tdProjectOrderPos ADD COLUMN IF NOT EXISTS ProjectOrderPosID integer, ADD COLUMN IF NOT EXISTS IsCalculated smallint NOT NULL DEFAULT 0;
 INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('CRMEvents', 'Veranstaltungen', 'CRMEvents', -1),
   ('SalesOpportunities', 'Verkaufschancen', 'SalesOpportunities', -1), ('Projects', 'Projekte', 'Projects', -1) ON CONFLICT DO NOTHING;
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
