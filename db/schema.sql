@@ -2019,6 +2019,10 @@ CREATE TABLE IF NOT EXISTS tdSmartReportSQLDataSource (SourceName varchar(100) P
   UseForApi smallint NOT NULL DEFAULT 0, SQLFields text, SQLTables text, SQLClause text, SQLOrderBy text, SQLGroupBy text);
 CREATE TABLE IF NOT EXISTS tdSmartReportSQLDataSourceParams (SourceName varchar(100), ParamName varchar(100), CtlType varchar(50), AddClause text,
   PRIMARY KEY (SourceName, ParamName));
+-- The SQL sources marked UseForApi that the API serves as entity sets SmartReportDataClass_<name>:
+-- registered by the handler of WebApiConfig/GetRegisteredClasses (after).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('WebApiConfig', 'GetRegisteredClasses', 2, 93, 4, 'dorrador.BusinessTasks.Base.RestApi', 'dorrador.BusinessTasks.Base.RestApi.SmartReportSourcesEvent') ON CONFLICT DO NOTHING;
 -- The web-shop products entity set (Webshopartikel) and the API connection dialog, whose save
 -- checks login and password, gives the database its API key and hashes the passwords (APIUpdate).
 ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 0;
@@ -5347,6 +5351,9 @@ CREATE TABLE IF NOT EXISTS tdebayListingDurationCategories (SiteID integer NOT N
   DurationSetID integer, VariationsEnabled smallint NOT NULL DEFAULT 0);
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('TimerService', 'Timer', 1, 143, 3, 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.TimerUpdate') ON CONFLICT DO NOTHING;
+-- The workplace start (before) numbers the listings still without an ID, once (general property UpdateEbayAuction 1 marks it done).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('Workplace', 'WorkplaceStart', 1, 143, 3, 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.UpdateInfo') ON CONFLICT DO NOTHING;
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('ebayResetProductAvailable', 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.ProcessResetProductAvailable', 50)
 ON CONFLICT DO NOTHING;
@@ -5434,10 +5441,10 @@ INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, Country) VALUES (1401,
 INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID, PaymentConditions) VALUES (1401, 1401, 'K-1401', 'EUR', 0, 1, 'DE', 1401, 1401) ON CONFLICT DO NOTHING;
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Template_WebShopCustomer', '1401') ON CONFLICT DO NOTHING;
 -- The server process that writes a price list's prices into a product attribute of each shop
--- product (attribute Webpreis30, decimal, issue 30's tries).
+-- product (attribute Webpreis30, decimal: 088's type 2, which the workplace start keeps; issue 30's tries).
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('CreateAttibutePrice', 'dorrador.FrontendApp.Webshop.ASPWebshop', 'dorrador.FrontendApp.Webshop.ASPWebshop.CreateAttibutePrice', 50) ON CONFLICT DO NOTHING;
-INSERT INTO tdAttributes (AttributeName, AttributeDesc, AttributeType) VALUES ('Webpreis30', 'Webpreis', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdAttributes (AttributeName, AttributeDesc, AttributeType) VALUES ('Webpreis30', 'Webpreis', 2) ON CONFLICT DO NOTHING;
 ALTER TABLE tdAttributeValues ADD COLUMN IF NOT EXISTS Attr_Webpreis30 numeric(19,4);
 -- The prices of the CMS shop's products 3000001 and 3000002 (029) for buyers copied from it.
 INSERT INTO tdPriceListProducts (PriceListID, ProductID, VariantID, Quantity, Price) VALUES (1401, 3000001, 0, 0, 4.5), (1401, 3000002, 0, 0, 7) ON CONFLICT DO NOTHING;

@@ -823,9 +823,9 @@ namespace dorrador.FrontendApp.AspScheduler
                 decimal cMinPercent;
                 if (lTime != 0)
                 {
-                    cReversePercent = Math.Max(0, 100 / lTime * (lTime - lMaxWorkingTime));
-                    cMinPercent = Math.Max(0, 100 / lTime * (lMaxWorkingTime - lTime));
-                    cMaxPercent = Math.Max(Math.Min(100, 100 / lTime * lMaxWorkingTime) - cMinPercent, 0);
+                    cReversePercent = Math.Max(0, 100m / lTime * (lTime - lMaxWorkingTime));
+                    cMinPercent = Math.Max(0, 100m / lTime * (lMaxWorkingTime - lTime));
+                    cMaxPercent = Math.Max(Math.Min(100, 100m / lTime * lMaxWorkingTime) - cMinPercent, 0);
                 }
                 else
                 {
@@ -1120,9 +1120,9 @@ namespace dorrador.FrontendApp.AspScheduler
                 decimal cMinPercent;
                 if (lTime != 0)
                 {
-                    cReversePercent = Math.Max(0, 100 / lTime * (lTime - lMaxWorkingTime));
-                    cMinPercent = Math.Max(0, 100 / lTime * (lMaxWorkingTime - lTime));
-                    cMaxPercent = Math.Max(Math.Min(100, 100 / lTime * lMaxWorkingTime) - cMinPercent, 0);
+                    cReversePercent = Math.Max(0, 100m / lTime * (lTime - lMaxWorkingTime));
+                    cMinPercent = Math.Max(0, 100m / lTime * (lMaxWorkingTime - lTime));
+                    cMaxPercent = Math.Max(Math.Min(100, 100m / lTime * lMaxWorkingTime) - cMinPercent, 0);
                 }
                 else
                 {

@@ -77,9 +77,9 @@ namespace dorrador.BusinessTasks.Base.RestApi
         public HttpResponseMessage Get(string entityset)
         {
             string sClass = DataAccessMethods.gsGetControllerClassName(entityset);
-            // The SmartReport sources are entity sets under the controller name that
-            // SmartReportSourcesEvent gives them.
-            if (sClass.Length == 0 && entityset.StartsWith("SmartReportDataClass_")) sClass = entityset;
+            // The SmartReport sources are entity sets under the controller names that the handlers
+            // of WebApiConfig/GetRegisteredClasses (SmartReportSourcesEvent) register.
+            if (sClass.Length == 0 && entityset.StartsWith("SmartReportDataClass_") && mbRegistered(entityset)) sClass = entityset;
             if (sClass.Length == 0) return Request.CreateResponse(HttpStatusCode.NotFound);
 
             var oType = new EdmEntityType(typeof(IDataAccess).Namespace, entityset);
@@ -105,6 +105,22 @@ namespace dorrador.BusinessTasks.Base.RestApi
             oBody["value"] = aoRows;
             if (Request.ODataProperties().NextLink != null) oBody["odata.nextLink"] = Request.ODataProperties().NextLink;
             return Request.CreateResponse(HttpStatusCode.OK, oBody);
+        }
+
+        // Whether a handler of the API's registration event, raised in the caller's session, gives
+        // a class under the controller name sControllerName.
+        private bool mbRegistered(string sControllerName)
+        {
+            var oIdentity = User?.Identity as BasicAuthenticationIdentity;
+            if (string.IsNullOrEmpty(oIdentity?.sClientID)) return false;
+            var colClasses = new HashSet<IDataAccess>();
+            var oDyn = new dorrador.Sys.Tools.DynamicObject();
+            oDyn.set_Prop("EdmEntities", colClasses);
+            dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(dorrador.Sys.Data.ClientLogin.goGetClientInfo(oIdentity.sClientID, WebApiConfig.gsAppName()),
+                "WebApiConfig", "GetRegisteredClasses", "", oDyn);
+            foreach (IDataAccess oClass in colClasses)
+                if (oClass.sControllerName == sControllerName) return true;
+            return false;
         }
     }
 }

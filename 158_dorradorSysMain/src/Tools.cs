@@ -39,8 +39,8 @@ namespace dorrador.Sys.Main
         /// Logs a user in from the server (a web shop or impersonation) as the login page does: the
         /// licence check builds the client info (License.gbCreateClientInfo) and opens the database
         /// (License.gbSetClientInfoDatabase), then gbLogin goes on behind it with the division,
-        /// booking date and language (tdUserLanguages.LanguageInternalID, 0: the user's) given;
-        /// null when refused.
+        /// booking date and language (tdUserLanguages.LanguageInternalID, 0: the user's) given
+        /// (bNoEvents: without the workplace start); null when refused.
         /// </summary>
         public static ClientInfo goLoginUser(string sUser, string sPwd, string sDatabase, string sAppName, int lDivisionNr, System.DateTime dtBookingDate, int lLanguage, bool bNoEvents = false)
         {
@@ -51,7 +51,7 @@ namespace dorrador.Sys.Main
             if (!dorrador.Sys.License.License.gbSetClientInfoDatabase(ref sClientInfo, sDatabase, sAppName, ref sErrMsg)) return null;
             ClientInfo oClientInfo = new ClientInfo { sClientInfo = sClientInfo, sAppName = sAppName };
             string sLanguage = lLanguage == 0 ? "" : DataMethods.gsGetDBValuePQ(oClientInfo, "LanguageID", "tdUserLanguages", "LanguageInternalID=@ID", new QueryParams("ID", lLanguage), "");
-            return gbLogin(oClientInfo, sUser, sPwd, lDivisionNr, dtBookingDate, sLanguage, ref sErrMsg) ? oClientInfo : null;
+            return gbLogin(oClientInfo, sUser, sPwd, lDivisionNr, dtBookingDate, sLanguage, ref sErrMsg, bNoEvents) ? oClientInfo : null;
         }
 
         /// <summary>
@@ -59,9 +59,10 @@ namespace dorrador.Sys.Main
         /// gbSetClientInfoDatabase built: the user and password (ClientInfoMethods.gbSetUser), the
         /// division (where 0, the first of tdDivisions), the booking date (where none, today), its
         /// period and the language (where given; else the user's), then the new session
-        /// (ClientLogin.gbInitLogin); false with sErrMsg when refused.
+        /// (ClientLogin.gbInitLogin), whose workplace start (Workplace/WorkplaceStart, as 033's
+        /// template import raises it) runs unless bNoEvents; false with sErrMsg when refused.
         /// </summary>
-        public static bool gbLogin(ClientInfo oClientInfo, string sUser, string sPwd, int lDivisionNr, System.DateTime dtBookingDate, string sLanguage, ref string sErrMsg)
+        public static bool gbLogin(ClientInfo oClientInfo, string sUser, string sPwd, int lDivisionNr, System.DateTime dtBookingDate, string sLanguage, ref string sErrMsg, bool bNoEvents = false)
         {
             if (!ClientInfoMethods.gbSetUser(oClientInfo, sUser, sPwd, ref sErrMsg)) return false;
             if (lDivisionNr == 0) lDivisionNr = DataMethods.glGetDBValue(oClientInfo, "MIN(DivisionID)", "tdDivisions", "", 0);
@@ -71,7 +72,9 @@ namespace dorrador.Sys.Main
             sClientInfo = ClientInfoMethods.gsSetClientInfoValue(sClientInfo, Data.PublicEnums.wfEnumClientInfo.wfClientInfoFinancialPeriod, Period.glDate2Period(oClientInfo, dtBookingDate).ToString());
             if (!string.IsNullOrEmpty(sLanguage)) sClientInfo = ClientInfoMethods.gsSetClientInfoValue(sClientInfo, Data.PublicEnums.wfEnumClientInfo.wfClientInfoLanguage, sLanguage);
             oClientInfo.sClientInfo = sClientInfo;
-            return ClientLogin.gbInitLogin(oClientInfo);
+            if (!ClientLogin.gbInitLogin(oClientInfo)) return false;
+            if (!bNoEvents) SysEvents.gbRaiseBeforeEvent(oClientInfo, "Workplace", "WorkplaceStart");
+            return true;
         }
 
         /// <summary>

@@ -6,7 +6,7 @@
 // UPDATE t ... FROM joins holding t (first or joined), name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
 // ORDER BY t.a of a UNION,
 // IF EXISTS ... BEGIN ... END ELSE BEGIN ... END, LIKE '[_]',
-// CASE ... THEN '' ELSE <int> END).
+// CASE ... THEN '' ELSE <int> END, ALTER TABLE ... ALTER COLUMN / ADD with a T-SQL type).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
 // becomes "name" to match.
 using System;
@@ -82,6 +82,26 @@ namespace SqlServer
                     nodes = new List<N> { W("SELECT"), new N { K = 'o', S = "*" }, W("FROM"), G(nodes.GetRange(4, e1 - 4)), W("tsql_a"), W("WHERE"), W("EXISTS"), q,
                         W("UNION"), W("ALL"), W("SELECT"), new N { K = 'o', S = "*" }, W("FROM"), G(nodes.GetRange(e1 + 3, nodes.Count - e1 - 4)), W("tsql_b"),
                         W("WHERE"), W("NOT"), W("EXISTS"), q };
+                }
+            }
+            // ALTER TABLE t ALTER COLUMN c <type> [NOT] NULL (088 retypes an attribute's column):
+            // ALTER COLUMN c TYPE <type> USING CAST(c AS <type>), then DROP or SET NOT NULL;
+            // ALTER TABLE t ADD c <type> ...: the type by its PostgreSQL name.
+            if (nodes.Count > 5 && Is(nodes[0], "ALTER") && Is(nodes[1], "TABLE"))
+            {
+                if (nodes.Count > 6 && Is(nodes[3], "ALTER") && Is(nodes[4], "COLUMN"))
+                {
+                    int n = Is(nodes[nodes.Count - 1], "NULL") ? (Is(nodes[nodes.Count - 2], "NOT") ? 2 : 1) : 0;
+                    string c = R(nodes.GetRange(5, 1)), t = Type(nodes.GetRange(6, nodes.Count - 6 - n));
+                    Collect(nodes, names);
+                    return "ALTER TABLE " + R(nodes.GetRange(2, 1)) + " ALTER COLUMN " + c + " TYPE " + t + " USING CAST(" + c + " AS " + t + ")" +
+                        (n == 0 ? "" : ", ALTER COLUMN " + c + (n == 2 ? " SET" : " DROP") + " NOT NULL");
+                }
+                if (Is(nodes[3], "ADD") && Types.ContainsKey(nodes[5].S))
+                {
+                    int k = nodes.Count > 6 && nodes[6].K == 'g' ? 2 : 1;
+                    nodes[5] = new N { K = 'w', S = Type(nodes.GetRange(5, k)) };
+                    if (k == 2) nodes.RemoveAt(6);
                 }
             }
             // UPDATE t SET ... FROM t INNER JOIN x ON c [WHERE w]: the rows of t itself, so
