@@ -4500,6 +4500,11 @@ ALTER TABLE tdPurchaseOrderPos ADD COLUMN IF NOT EXISTS Turnover numeric(19,4) N
 -- geocoding stand-in (stubs/Geocoder, the general property GeocoderURL when set).
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS MapLat numeric(12,6), ADD COLUMN IF NOT EXISTS MapLng numeric(12,6);
+-- The distance in metres between two points (latitude, longitude) on the earth's mean sphere, for
+-- SQL Server's geography::Point(...).STDistance(...), which 104's GeodataDistance target group asks.
+CREATE OR REPLACE FUNCTION geo_distance(lat1 double precision, lng1 double precision, lat2 double precision, lng2 double precision)
+RETURNS double precision LANGUAGE sql IMMUTABLE AS $$ SELECT 2 * 6371008.8 * asin(sqrt(sin(radians(lat2 - lat1) / 2) ^ 2
+  + cos(radians(lat1)) * cos(radians(lat2)) * sin(radians(lng2 - lng1) / 2) ^ 2)) $$;
 ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryDesc varchar(100);
 INSERT INTO tdCountries (CountryID, CountryDesc) VALUES ('DE', 'Deutschland') ON CONFLICT (CountryID) DO UPDATE SET CountryDesc = 'Deutschland';
 CREATE TABLE IF NOT EXISTS tdMapCoordinatesRequestLog (MapRequestID integer PRIMARY KEY, AddressID integer, RequestURL text,
@@ -5638,7 +5643,16 @@ INSERT INTO tsDynamicTargetGroups (DynamicGroupName, BusinessComponent, Business
   ('ContactNewsletter', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.ContactNewsletter'),
   ('CustomersByPriceList', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.CustomersByPriceList'),
   ('SalesProductGroups', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesProductGroups'),
-  ('SalesTurnover', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesTurnover')
+  ('SalesTurnover', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesTurnover'),
+  ('SalesCharges', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesCharges'),
+  ('SalesProducts', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesProducts'),
+  ('SalesSerialNumbers', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesSerialNumbers'),
+  ('SalesContacts', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesContacts'),
+  ('SalesContracts', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesContracts'),
+  ('MarketingGroups', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.MarketingGroups'),
+  ('PaymentCondition', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.PaymentCondition'),
+  ('Representative', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.Representative'),
+  ('GeodataDistance', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.GeodataDistance')
   ON CONFLICT DO NOTHING;
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('MailTools', 'AddContact', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.EventMailTools'),

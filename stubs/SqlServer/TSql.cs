@@ -6,7 +6,8 @@
 // UPDATE t ... FROM joins holding t (first or joined), name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
 // ORDER BY t.a of a UNION,
 // IF EXISTS ... BEGIN ... END ELSE BEGIN ... END, LIKE '[_]',
-// CASE ... THEN '' ELSE <int> END, ALTER TABLE ... ALTER COLUMN / ADD with a T-SQL type).
+// CASE ... THEN '' ELSE <int> END, ALTER TABLE ... ALTER COLUMN / ADD with a T-SQL type,
+// geography::Point(...).STDistance(geography::Point(...))).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
 // becomes "name" to match.
 using System;
@@ -301,6 +302,11 @@ namespace SqlServer
                     Add(sb, R(L.GetRange(i + 2, e - i - 2)) + " AS " + n.S); i = e - 1; continue;
                 }
                 if (IsHints(n)) continue;                                                    // t (NOLOCK)
+                if (Is(n, "geography") && nx?.S == "::" && i + 6 < L.Count && Is(L[i + 5], "STDistance") && L[i + 6].K == 'g' && L[i + 6].Kids.Count == 4)
+                {   // geography::Point(lat, lng, srid).STDistance(geography::Point(...)): metres (the schema's geo_distance)
+                    var p = Args(L[i + 3].Kids); var q = Args(L[i + 6].Kids[3].Kids);
+                    Add(sb, "geo_distance(" + R(p[0]) + ", " + R(p[1]) + ", " + R(q[0]) + ", " + R(q[1]) + ")"); i += 6; continue;
+                }
                 if (Is(n, "COLLATE") && nx?.K == 'w')                                        // a case-sensitive collation -> "C"
                 { if (nx.S.IndexOf("_CS", StringComparison.OrdinalIgnoreCase) >= 0) Add(sb, "COLLATE \"C\""); i++; continue; }
                 if ((Is(n, "WITH") && IsHints(nx)) || (Is(n, "OPTION") && nx?.K == 'g') || (Is(n, "dbo") && nx?.S == ".")) { i++; continue; }
