@@ -3302,6 +3302,19 @@ CREATE TABLE IF NOT EXISTS tdPurchaseProposals (ProposalID integer PRIMARY KEY, 
   BaseQuantityNeeded numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, QuantityNeeded numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseProposalVariants (ProposalID integer, VariantID integer NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseProposalReferences (ProposalID integer, ReferenceType integer NOT NULL DEFAULT 0, ReferenceID integer NOT NULL DEFAULT 0);
+-- 120's proposal run (its result in the client value CreatePurchaseProposalsResult): a batch of the
+-- purchase proposals of the products that need buying.
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CreatePurchaseProposals', 'dorrador.BusinessTasks.Purchase.Proposals', 'dorrador.BusinessTasks.Purchase.Proposals.ServerProcess', 50) ON CONFLICT DO NOTHING;
+-- What the run reads of a product (its proposal type, factor and whether it is proposed as a
+-- product), of its type (bought at all), state (purchase lock) and reorder levels, and what it
+-- writes of a supplier's minimum order value still open.
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS PurchaseProposalType integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ProposeAsProduct smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProposalFactor numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdProductTypes ADD COLUMN IF NOT EXISTS IsPurchase smallint NOT NULL DEFAULT -1;
+ALTER TABLE tdProductStates ADD COLUMN IF NOT EXISTS PurchaseOrderLock smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdProductStockNotifications ADD COLUMN IF NOT EXISTS NoStockNotification smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdPurchaseProposals ADD COLUMN IF NOT EXISTS DifferenceMinOrderValue numeric(19,4);
 -- CreationDate is text: the proposal run writes it as a T-SQL date string in an INSERT ... SELECT
 -- DISTINCT, where PostgreSQL types the literal as text (SQL Server converts it).
 CREATE TABLE IF NOT EXISTS tdPurchaseProposalOrders (BatchID integer, OrderID integer, CreationDate varchar(30), UserName varchar(50), OrderBatchID integer);
@@ -6170,6 +6183,8 @@ CREATE TABLE IF NOT EXISTS tdSalesContactProducts (SalesContactID integer, Produ
 CREATE TABLE IF NOT EXISTS tdProjects (ProjectID integer PRIMARY KEY, ProjectNumber varchar(50), Matchcode varchar(100), CustomerID integer,
   DivisionNr integer NOT NULL DEFAULT 1, ProjectGroup varchar(50), ProjectState varchar(50), ProjectManager varchar(50), StartDate timestamp,
   EndDate timestamp, IsCompleted smallint NOT NULL DEFAULT 0, InActive smallint NOT NULL DEFAULT 0, Memo text, MemoText text);
+-- 120's proposal run for a project takes the stock of the project's warehouse.
+ALTER TABLE tdProjects ADD COLUMN IF NOT EXISTS DefaultWarehouse integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdProjectGroups (ProjectGroupName varchar(50) PRIMARY KEY, ProjectGroupDesc varchar(100), ProjectGroupTree varchar(255));
 CREATE TABLE IF NOT EXISTS tdProjectStates (ProjectStateName varchar(50) PRIMARY KEY, ProjectStateDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdProjectOrderPos (ProjectID integer, OrderID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,
