@@ -5727,6 +5727,11 @@ CREATE TABLE IF NOT EXISTS tdProductSupplierDiscounts (DiscountID integer PRIMAR
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('BusinessLink2', 'TransferProducts', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferProducts');
 INSERT INTO tsBusinessLinkMethods (MethodName, MethodDesc) VALUES ('TransferProducts', 'Artikel eines Lieferanten') ON CONFLICT DO NOTHING;
+-- The other side: a customer's system asks this one (as its supplier) for a product with the
+-- customer's price and discount list rows (GetTransferProducts, what 010's TransferProducts imports).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('BusinessLink2', 'GetTransferProducts', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.GetTransferProducts');
+INSERT INTO tsBusinessLinkMethods (MethodName, MethodDesc) VALUES ('GetTransferProducts', 'Artikel an einen Kunden') ON CONFLICT DO NOTHING;
 INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (0, 0, 'TransferProducts', '*', -1, -1) ON CONFLICT DO NOTHING;
 -- 010's other partner methods by the names their code checks (BusinessLink, ISysEvents: the open
 -- inventories with their warehouses, an inventory's positions of a warehouse, the counted
