@@ -5918,6 +5918,13 @@ ALTER TABLE tdSmartReports ADD COLUMN IF NOT EXISTS PDFBackGroundDoc integer NOT
   ADD COLUMN IF NOT EXISTS PDFAppendDoc integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PDFBackGroundDocFirstPage integer NOT NULL DEFAULT 0;
 INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES
   (5, 'Image', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.Image') ON CONFLICT DO NOTHING;
+-- 070's field types that show a record's description (EntityDesc: an entity fixed or read from the
+-- row, the record's ID from the row) and a data code's value (DataCode).
+INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES
+  (6, 'DataCode', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.DataCode'),
+  (7, 'EntityDesc', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.EntityDesc') ON CONFLICT DO NOTHING;
+-- An address is described by its matchcode (158 Entities.gsGetEntityDesc).
+UPDATE tsEntities SET DescriptionField = 'Matchcode' WHERE EntityName = 'Addresses' AND COALESCE(DescriptionField, '') = '';
 INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldLeft, FieldWidth, FieldHeight, FieldDesc) VALUES
   (9205, 9101, 5, 0, 150, 40, 10, 'Logo') ON CONFLICT DO NOTHING;
 INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) SELECT 9205, 'DocumentID', '8001'

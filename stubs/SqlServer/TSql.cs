@@ -2,7 +2,7 @@
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
 // strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, STR, IIF, @@IDENTITY, @@DATEFIRST (7: DATEPART's
-// weekdays count from Sunday), N'...', DELETE t, INSERT t, db..name,
+// weekdays count from Sunday), N'...', DELETE t, INSERT t, db..name (master's or this database's),
 // UPDATE t ... FROM joins holding t (first or joined), name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
 // ORDER BY t.a of a UNION,
 // IF EXISTS ... BEGIN ... END ELSE BEGIN ... END, LIKE '[_]',
@@ -310,7 +310,8 @@ namespace SqlServer
                 if (Is(n, "COLLATE") && nx?.K == 'w')                                        // a case-sensitive collation -> "C"
                 { if (nx.S.IndexOf("_CS", StringComparison.OrdinalIgnoreCase) >= 0) Add(sb, "COLLATE \"C\""); i++; continue; }
                 if ((Is(n, "WITH") && IsHints(nx)) || (Is(n, "OPTION") && nx?.K == 'g') || (Is(n, "dbo") && nx?.S == ".")) { i++; continue; }
-                if (n.S == "." && nx?.S == ".") continue;                                     // db..name -> db.name (a schema here)
+                if (n.S == "." && nx?.S == ".")                                              // master..name -> master.name (a schema here),
+                { if (i > 0 && !Is(L[i - 1], "master")) Add(sb, ".public"); continue; }      // db..name -> db.public.name (db: this database)
                 if (Is(n, "INSERT") && !Is(nx, "INTO")) { Add(sb, n.S + " INTO"); continue; }   // INSERT t(...) -> INSERT INTO t(...)
                 if (Is(n, "TOP") && nx != null)                                              // TOP n -> LIMIT n at the end
                 {
