@@ -2134,6 +2134,9 @@ CREATE TABLE IF NOT EXISTS tdAttributesLists (AttributeName varchar(100), ListVa
 ALTER TABLE tdAttributes ADD COLUMN IF NOT EXISTS DeleteLock smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdAttributeValuesOld (EntityID integer, RecordID integer, AttributeName varchar(100), AttributeValue varchar(255),
   UpdateState integer NOT NULL DEFAULT 0);
+-- A text column retyped to a number is first cut to whole numbers (FLOOR of its text, which SQL
+-- Server converts).
+CREATE OR REPLACE FUNCTION floor(character varying) RETURNS numeric LANGUAGE sql IMMUTABLE AS $$ SELECT floor($1::numeric) $$;
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('Workplace', 'WorkplaceStart', 1, 88, 3, 'dorrador.BusinessTasks.Base.Attributes', 'dorrador.BusinessTasks.Base.Attributes.UpdateAttributes'),
   ('EntityDelete', 'Attributes', 1, 1, 3, 'dorrador.BusinessTasks.Base.Attributes', 'dorrador.BusinessTasks.Base.Attributes.DeleteAttribute');
