@@ -54,6 +54,23 @@ public class RestApiTests : IClassFixture<AspSystemTests.WebApp>
         Assert.Equal("Industrie", (string)oBody["value"][0]["Bezeichnung"]);
     }
 
+    // The SmartReport sources are the entity sets that WebApiConfig/GetRegisteredClasses registers
+    // (093 SmartReportSourcesEvent): only those marked for the API.
+    [Fact]
+    public void SmartReportSourceNotMarkedForTheApiIsNotServed()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdSmartReportSQLDataSource WHERE SourceName='RAIntern'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSmartReportSQLDataSource (SourceName,UseForApi,SQLFields,SQLTables,SQLClause,SQLOrderBy,SQLGroupBy) VALUES " +
+            "('RAIntern',0,'AddressGroupName AS Gruppe','tdAddressGroups','AddressGroupName LIKE ''RA%''','AddressGroupName','')");
+        try
+        {
+            Assert.Null(goGet("SmartReportDataClass_RAIntern", "geheim"));
+            Assert.Equal(3, ((JArray)goGet("SmartReportDataClass_RAGruppen", "geheim")["value"]).Count);
+        }
+        finally { DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdSmartReportSQLDataSource WHERE SourceName='RAIntern'"); }
+    }
+
     [Fact]
     public void WrongPasswordsLockTheLoginForAWhile()
     {
